@@ -1,0 +1,1761 @@
+Imports System
+Imports System.Drawing
+Imports System.ComponentModel
+Imports System.Windows.Forms
+Imports System.IO.Path
+
+Imports Grasshopper.GUI.Canvas.Interaction
+Imports Grasshopper.GUI.Widgets
+
+Imports Grasshopper.Kernel
+Imports Grasshopper.Kernel.Data
+Imports Grasshopper.Kernel.Special
+Imports Grasshopper.Kernel.Parameters
+Imports Grasshopper.Kernel.Attributes
+Imports Grasshopper.Kernel.Components
+Imports Grasshopper.Plugin
+
+Namespace Grasshopper.GUI.Canvas
+    Public Class EH_Canvas
+        Inherits System.Windows.Forms.UserControl
+
+#Region "Member variables"
+
+        'View related
+        Protected m_Viewport As New EH_Viewport(New Point(20, 20))
+        ''' <summary>
+        ''' This is created during field initialisation, before InitializeComponent and before any
+        ''' buffer exists.
+        ''' </summary>
+        Protected m_Painter As New EH_Painter(Me)
+
+        'Canvas related
+        Protected m_Widgets As New List(Of IEH_CanvasWidget)
+        ''' <summary>
+        ''' At most one interaction, one widget and one object hold capture at a time. Input
+        ''' handlers ask them in that order before anything else.
+        ''' </summary>
+        Protected m_ActiveWidget As IEH_CanvasWidget
+        Protected m_Interaction As IEH_MouseInteraction
+        Protected m_ActiveObject As IEH_DefinitionObject
+
+        'Double buffer unit
+        Protected m_Buffer As Drawing.BufferedGraphicsContext
+        Protected m_BufferGraphics As Drawing.BufferedGraphics
+        ''' <summary>
+        ''' Usually this is the buffer's Graphics. During GenerateHiResImage it points at the export
+        ''' bitmap instead.
+        ''' </summary>
+        Protected m_Graphics As Graphics
+
+#End Region
+
+#Region "Events"
+
+        Public Event ViewportChanged As ViewportChangedEventHandler
+
+        Public Delegate Sub ViewportChangedEventHandler(ByVal sender As EH_Canvas, ByVal VP As EH_Viewport)
+
+#End Region
+
+        Public Sub New()
+            InitializeComponent()
+
+            ' This works together with the empty OnPaintBackground: no background erase happens,
+            ' so Paint only has to blit the back buffer.
+            SetStyle(ControlStyles.AllPaintingInWmPaint, True)
+            SetStyle(ControlStyles.UserPaint, True)
+            ' InitializeComponent sets DoubleBuffered = True, and this call runs afterwards to
+            ' switch the framework's own double buffering back off. The canvas paints through its
+            ' own BufferedGraphics, m_BufferGraphics.
+            SetStyle(ControlStyles.OptimizedDoubleBuffer, False)
+
+            RecreateWidgetList()
+        End Sub
+
+        Public ReadOnly Property Widgets() As List(Of IEH_CanvasWidget)
+            Get
+                Return m_Widgets
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The existing list instance is reused, so references taken from Widgets or AllWidgets
+        ''' stay valid.
+        ''' </summary>
+        Public Sub RecreateWidgetList()
+            If (m_Widgets Is Nothing) Then
+                m_Widgets = New List(Of IEH_CanvasWidget)
+            Else
+                m_Widgets.Clear()
+            End If
+
+            ' The compass is added before the align widget, so it renders underneath and is
+            ' offered mouse-downs first.
+            Dim w_compass As New EH_CompassWidget()
+            w_compass.ReadSettings(EH_InstanceServer.SettingsServer)
+            m_Widgets.Add(w_compass)
+
+            Dim w_align As New EH_AlignWidget()
+            w_align.ReadSettings(EH_InstanceServer.SettingsServer)
+            m_Widgets.Add(w_align)
+
+            ClaimAllWidgets()
+        End Sub
+
+        Public Sub ClaimAllWidgets()
+            For Each w As IEH_CanvasWidget In m_Widgets
+                w.Owner = Me
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' This writes every widget in the list, including widgets added through ActiveWidget.
+        ''' </summary>
+        Public Sub StoreAllPersistentWidgetSettings()
+            For Each w As IEH_CanvasWidget In Me.Widgets
+                w.WriteSettings(EH_InstanceServer.SettingsServer)
+            Next
+        End Sub
+
+        Public Sub ShowNavigationPane()
+            If (EH_InstanceServer.ActiveDefinition Is Nothing) Then Return
+
+            ' NavPaneSize defaults to 350 and is passed on as the pane's maximum size.
+            Dim max_size As Integer = EH_InstanceServer.SettingsServer.GetValue("NavPaneSize", 350)
+            Dim nav_pane As New EH_NavigationPane()
+            If (Not nav_pane.CreateGraphics(EH_InstanceServer.ActiveDefinition, max_size)) Then Return
+
+            ' The dialog is modeless and owned by the parent form.
+            Dim window As New EH_NavigationPaneDialog()
+            window.Canvas = Me
+            window.Pane = nav_pane
+            EH_WindowsFormUtil.CenterFormOnCursor(window, True)
+            window.Show(FindForm())
+        End Sub
+
+        ''' <summary>
+        ''' The viewport is copied into the active definition before the event is raised, so
+        ''' listeners see both in agreement.
+        ''' </summary>
+        Public Sub OnViewportChanged()
+            EH_InstanceServer.DefinitionServer.CopyViewportDataToActiveDefinition()
+            RaiseEvent ViewportChanged(Me, m_Viewport)
+        End Sub
+
+#Region "Paint events"
+
+        ''' <summary>
+        ''' This method is ignored to prevent automatic painting by the Windows Form System.
+        ''' </summary>
+        ''' <param name="e"></param>
+        Protected Overrides Sub OnPaintBackground(ByVal e As System.Windows.Forms.PaintEventArgs)
+        End Sub
+
+        Private Sub EH_Canvas_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+            ' Paint never draws anything itself. It copies the buffer filled by Regen, and does
+            ' nothing while there is no buffer, for example during a hi-res export.
+            If (m_Buffer Is Nothing) Then Return
+            If (m_Graphics Is Nothing) Then Return
+
+            m_BufferGraphics.Render()
+        End Sub
+
+        Private Sub EH_Canvas_SizeChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.SizeChanged
+            ' Regen compares the buffer size with the client size, so a resize recreates the
+            ' buffer.
+            Regen()
+        End Sub
+
+#End Region
+
+#Region "Properties"
+
+        Public ReadOnly Property Graphics() As Graphics
+            Get
+                Return m_Graphics
+            End Get
+        End Property
+
+        Public ReadOnly Property Painter() As EH_Painter
+            Get
+                Return m_Painter
+            End Get
+        End Property
+
+        Public ReadOnly Property Viewport() As EH_Viewport
+            Get
+                Return m_Viewport
+            End Get
+        End Property
+
+        Public ReadOnly Property AllWidgets() As List(Of IEH_CanvasWidget)
+            Get
+                Return m_Widgets
+            End Get
+        End Property
+
+        Public ReadOnly Property IsActiveInteraction() As Boolean
+            Get
+                Return (Not m_Interaction Is Nothing)
+            End Get
+        End Property
+
+        Public ReadOnly Property IsActiveWidget() As Boolean
+            Get
+                Return (Not m_ActiveWidget Is Nothing)
+            End Get
+        End Property
+
+        Public ReadOnly Property IsActiveObject() As Boolean
+            Get
+                Return (Not m_ActiveObject Is Nothing)
+            End Get
+        End Property
+
+        Public Property ActiveInteraction() As IEH_MouseInteraction
+            Get
+                Return m_Interaction
+            End Get
+            Set(ByVal value As IEH_MouseInteraction)
+                ' The previous interaction is always destroyed before being replaced, and the
+                ' canvas is redrawn on every change, including a change to Nothing.
+                If (Not m_Interaction Is Nothing) Then m_Interaction.Destroy()
+                m_Interaction = value
+                Regen()
+            End Set
+        End Property
+
+        Public Property ActiveWidget() As IEH_CanvasWidget
+            Get
+                Return m_ActiveWidget
+            End Get
+            Set(ByVal value As IEH_CanvasWidget)
+                m_ActiveWidget = value
+
+                ' A widget becomes part of m_Widgets the first time it is activated, and it is
+                ' never removed when capture ends.
+                If (Not value Is Nothing) Then
+                    If (Not m_Widgets.Contains(value)) Then
+                        m_Widgets.Add(value)
+                        value.Owner = Me
+                    End If
+                End If
+            End Set
+        End Property
+
+        Public Property ActiveObject() As IEH_DefinitionObject
+            Get
+                Return m_ActiveObject
+            End Get
+            Set(ByVal value As IEH_DefinitionObject)
+                m_ActiveObject = value
+            End Set
+        End Property
+
+#End Region
+
+#Region "Private methods"
+
+        Protected Function RecreateBuffer() As EH_DoubleBufferResult
+            ' A new buffer Graphics starts with an identity transform, so on success the viewport
+            ' is resized to the client area and its projection reapplied. Other results leave
+            ' m_Graphics and the viewport untouched.
+            Select Case (EH_DoubleBuffer.Create(Me, m_BufferGraphics, m_Buffer, Me.ClientRectangle))
+                Case EH_DoubleBufferResult.Success
+                    m_Graphics = m_BufferGraphics.Graphics
+                    m_Viewport.Width = Me.ClientRectangle.Width
+                    m_Viewport.Height = Me.ClientRectangle.Height
+                    m_Viewport.ComputeProjection()
+                    m_Viewport.ApplyProjection(m_Graphics)
+                    ' This raises ViewportChanged on every successful recreation, which includes
+                    ' every resize.
+                    OnViewportChanged()
+
+                    Return EH_DoubleBufferResult.Success
+                Case EH_DoubleBufferResult.Failure
+                    Return EH_DoubleBufferResult.Failure
+                Case EH_DoubleBufferResult.InvalidClientArea
+                    Return EH_DoubleBufferResult.InvalidClientArea
+            End Select
+        End Function
+
+        Public Sub Regen()
+            'This is the Dirty Flag
+            Static bDirty As Boolean = True
+
+            Try
+
+                ' Regen_Instantiate must run first: it creates or resizes the buffer, rebinds
+                ' m_Graphics and reapplies the projection that all later steps draw with.
+                ' Regen_Finalize must run last, because it pushes the finished buffer to the
+                ' screen.
+                If Not Regen_Instantiate() Then Return
+                If Not Regen_DrawBackGround() Then Return
+                ' The flag starts True and is only ever cleared by the exception handler below, so
+                ' this branch runs until the first drawing failure.
+                If bDirty Then
+                    If Not Regen_DrawMiddleGround() Then Return
+                    If Not Regen_DrawWidgets() Then Return
+                Else
+                    If Not Regen_DrawInvalidSurface() Then Return
+                End If
+                If Not Regen_Finalize() Then Return
+
+            Catch ex As Exception
+                ' bDirty is a Static local, so it keeps its value between calls on this canvas.
+                ' Once it is set to False here, every later Regen draws only the background and
+                ' the red invalid overlay. The middle ground and widgets stay hidden for the rest
+                ' of this canvas's life.
+                MsgBox("An exception was thrown inside the drawing pipeline:" + ASSERT_Util.lf + "Source: " + ex.Source + ASSERT_Util.lf _
+                   + "Type: " + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + ASSERT_Util.lf + "The display of objects will be disabled to prevent" + ASSERT_Util.lf _
+                   + "this from happening again. Please save the file under a " + _
+                                                        "different name and close Rhino." + ASSERT_Util.lf + _
+                                              "We'd appreciate it if you send the file in question to support@software.example", _
+                                              MsgBoxStyle.OkOnly, "Grasshopper display error")
+                bDirty = False
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' Shared across every canvas instance. CreatePreview reads it and never sets it.
+        ''' </summary>
+        Public Shared PreviewSize As Size
+
+        Public Function CreatePreview() As Bitmap 'Calls the refresh method
+            ' Regen is tried once to create the buffer. It still leaves m_Graphics empty when the
+            ' client area is under 5 px, and then the result is Nothing.
+            If m_Graphics Is Nothing Then Regen()
+            If m_Graphics Is Nothing Then Return Nothing
+
+            Dim sys_size As Size = ClientSize
+            ' Each side is at least 10 px, so the temporary bitmap stays valid even when the
+            ' client area has collapsed.
+            Dim temp_bm As New Bitmap(Math.Max(sys_size.Width, 10), Math.Max(ClientSize.Height, 10), Imaging.PixelFormat.Format24bppRgb)
+            Dim temp_g As Graphics = Graphics.FromImage(temp_bm)
+            m_BufferGraphics.Render(temp_g)
+
+            ' PreviewSize is shared by all canvases and must be positive before this is called; a
+            ' zero size makes the Bitmap constructor throw.
+            Dim preview As New Bitmap(PreviewSize.Width, PreviewSize.Height, Imaging.PixelFormat.Format24bppRgb)
+            Dim pv_g As Graphics = Graphics.FromImage(preview)
+
+            ' The scale fits the height when the canvas is landscape or square, and the width
+            ' otherwise. Example: an 800x600 canvas and a 200x100 preview give scale 100/600 ≈
+            ' 0.167, drawn at 133x100.
+            Dim scale_factor As Double = PreviewSize.Width / temp_bm.Width
+            If temp_bm.Width >= temp_bm.Height Then scale_factor = PreviewSize.Height / temp_bm.Height
+
+            Dim scaled_w As Integer = Convert.ToInt32(scale_factor * temp_bm.Width)
+            Dim scaled_h As Integer = Convert.ToInt32(scale_factor * temp_bm.Height)
+
+            Dim dst_x As Integer = Convert.ToInt32(-0.5 * (temp_bm.Width - PreviewSize.Width))
+            Dim dst_y As Integer = Convert.ToInt32(-0.5 * (temp_bm.Height - PreviewSize.Height))
+
+            pv_g.Clear(Color.White)
+            pv_g.DrawImage(temp_bm, dst_x, dst_y, scaled_w, scaled_h)
+            ' The outermost pixel ring is black, and the ring one pixel inside it is white.
+            pv_g.DrawRectangle(Pens.White, 1, 1, PreviewSize.Width - 3, PreviewSize.Height - 3)
+            pv_g.DrawRectangle(Pens.Black, 0, 0, PreviewSize.Width - 1, PreviewSize.Height - 1)
+            temp_bm.Dispose()
+
+            Return preview
+        End Function
+
+        Public Function Regen_Instantiate() As Boolean
+            Return Regen_Instantiate(ClientSize)
+        End Function
+
+        Public Function Regen_Instantiate(ByVal size_override As Size) As Boolean
+            ' A client area under 5 px in either direction skips the whole pipeline, and nothing
+            ' is drawn.
+            If size_override.Width < 5 Then Return False
+            If size_override.Height < 5 Then Return False
+            ' Both Ifs are on one line. The buffer is created only when none exists, and a failed
+            ' creation aborts this Regen.
+            If m_Buffer Is Nothing Then If RecreateBuffer() <> EH_DoubleBufferResult.Success Then Return False
+            If m_BufferGraphics Is Nothing Then Return False
+            ' The buffer is rebuilt whenever the visible clip size differs from the requested
+            ' size.
+            If (m_Graphics.VisibleClipBounds.Size <> size_override) Then
+                If RecreateBuffer() <> EH_DoubleBufferResult.Success Then Return False
+            End If
+            If m_Buffer Is Nothing Then Return False
+            If m_BufferGraphics Is Nothing Then Return False
+            ' m_Graphics is re-read because RecreateBuffer may have replaced the buffer.
+            m_Graphics = m_BufferGraphics.Graphics
+
+            If Viewport Is Nothing Then Return False
+            ' The projection is reapplied on every Regen so that pan and zoom changes take effect.
+            Viewport.ComputeProjection()
+            Viewport.ApplyProjection(m_Graphics)
+
+            Return True
+        End Function
+
+        Public Function Regen_DrawBackGround() As Boolean
+            m_Painter.DrawBackground(Viewport)
+            Return True
+        End Function
+
+        Protected Function Regen_DrawInvalidSurface() As Boolean
+            Dim mxCache As Drawing2D.Matrix = Graphics.Transform
+            ' The transform is reset so the overlay is drawn in screen pixels, and it is restored
+            ' afterwards for later drawing. Example: a 372x252 viewport is filled from (-1, -1) at
+            ' 374x254, covering the edge pixels.
+            Graphics.ResetTransform()
+
+            ' Alpha 150 of 255 leaves the background visible through the red.
+            Dim brInvalidView As New SolidBrush(Color.FromArgb(150, 255, 0, 0))
+            Graphics.FillRectangle(brInvalidView, -1, -1, Viewport.Width + 2, Viewport.Height + 2)
+            brInvalidView.Dispose()
+
+            Graphics.Transform = mxCache
+            Return True
+        End Function
+
+        Public Function Regen_DrawMiddleGround() As Boolean
+            ' Returns True even without a server, so the pipeline still finishes and refreshes the
+            ' screen.
+            If EH_InstanceServer.DefinitionServer Is Nothing Then Return True
+            If EH_InstanceServer.DefinitionServer.IsActiveDefinition Then
+                ' The channels are painted in this order, so Objects covers First and Overlay
+                ' covers both.
+                m_Painter.DrawMiddleGround(EH_InstanceServer.DefinitionServer.ActiveDefinition, EH_CanvasChannel.First)
+                m_Painter.DrawMiddleGround(EH_InstanceServer.DefinitionServer.ActiveDefinition, EH_CanvasChannel.Objects)
+                m_Painter.DrawMiddleGround(EH_InstanceServer.DefinitionServer.ActiveDefinition, EH_CanvasChannel.Overlay)
+            Else
+                m_Painter.DrawNoDefinitionMessage()
+            End If
+
+            Return True
+        End Function
+
+        Public Function Regen_DrawWidgets() As Boolean
+            If m_Widgets Is Nothing Then Return True
+
+            ' Widgets render in list order, so later widgets paint over earlier ones.
+            For Each widget As IEH_CanvasWidget In m_Widgets
+                widget.Render(Me)
+            Next
+
+            ' This block is drawn in screen pixels whenever solutions are disabled, for example
+            ' after an Examine drop, and it ignores pan and zoom.
+            If (Not EH_Definition.EnableSolutions) Then
+                Dim mxCache As Drawing2D.Matrix = Graphics.Transform
+                Graphics.ResetTransform()
+                Graphics.SmoothingMode = Drawing2D.SmoothingMode.None
+
+                Dim redPen As New Pen(Drawing.Color.DarkRed, 8)
+                ' The 8 px pen is centred on the rectangle edge, so about 4 px show on each side.
+                Graphics.DrawRectangle(redPen, 0, 0, Width, Height)
+                redPen.Dispose()
+
+                Dim iconLock As Bitmap = My.Resources.LockedSolver
+                ' The icon sits 10 px from the left and bottom edges of the control.
+                Graphics.DrawImage(iconLock, 10, Height - (iconLock.Height + 10), iconLock.Width, iconLock.Height)
+
+                Graphics.Transform = mxCache
+            End If
+
+            Return True
+        End Function
+
+        Public Function Regen_Finalize() As Boolean
+            ' Refresh invalidates the control and repaints it synchronously, which runs
+            ' EH_Canvas_Paint and renders the buffer.
+            Refresh()
+            Return True
+        End Function
+
+#End Region
+
+#Region "HighDef output"
+
+        ''' <summary>
+        ''' Creates a navigation pane for the current canvas with a given maximum dimension.
+        ''' </summary>
+        ''' <param name="max_dim"></param>
+        ''' <returns></returns>
+        Public Function CreateNavPane(ByVal max_dim As Integer) As EH_NavigationPane
+            Dim pane As New EH_NavigationPane()
+
+            If (pane.CreateGraphics(Grasshopper.Plugin.EH_InstanceServer.ActiveDefinition, max_dim)) Then
+                Return pane
+            Else
+                Return Nothing
+            End If
+        End Function
+
+        ''' <summary>
+        ''' One piece of a tiled export. coordinate holds the column (X) and row (Y) within the tile
+        ''' grid.
+        ''' </summary>
+        Public Class EH_ImageTile
+            Public image As Bitmap
+            Public coordinate As Point
+
+            Sub New()
+            End Sub
+            Sub New(ByVal img As Bitmap, ByVal crd As Point)
+                image = img
+                coordinate = crd
+            End Sub
+        End Class
+
+        ''' <summary>
+        ''' Generates a high resolution image tile for a component selection.
+        ''' </summary>
+        ''' <param name="def"></param>
+        ''' <param name="zoom_factor"></param>
+        ''' <param name="backcolour"></param>
+        ''' <returns></returns>
+        ''' <remarks></remarks>
+        Public Function GenerateHiResImage(ByVal def As Grasshopper.Kernel.EH_Definition, ByVal zoom_factor As Single, ByVal backcolour As Color, ByVal tilesize As Size) As List(Of EH_ImageTile)
+            ' def must not be Nothing; its Objects list is read directly.
+            Return GenerateHiResImage(def.Objects, zoom_factor, backcolour, tilesize)
+        End Function
+
+        Public Function GenerateHiResImage(ByVal objs As List(Of IEH_DefinitionObject), ByVal zoom_factor As Single, ByVal backcolour As Color, ByVal tilesize As Size) As List(Of EH_ImageTile)
+            ' Both a null list and an empty list return Nothing, not an empty list.
+            If objs Is Nothing Then Return Nothing
+            If objs.Count = 0 Then Return Nothing
+
+            'Calculate bounding box elements
+            Dim total_bounds As RectangleF = objs(0).Attributes.BoundingBox
+            For i As Integer = 1 To objs.Count - 1
+                total_bounds = RectangleF.Union(total_bounds, objs(i).Attributes.BoundingBox)
+            Next
+
+            ' The bounds are scaled into zoomed pixel space. Example: (10, 20, 300, 200) at zoom 2
+            ' becomes (20, 40, 600, 400).
+            total_bounds.X = total_bounds.X * zoom_factor
+            total_bounds.Y = total_bounds.Y * zoom_factor
+            total_bounds.Width = total_bounds.Width * zoom_factor
+            total_bounds.Height = total_bounds.Height * zoom_factor
+            Dim total_rec As Rectangle = EH_Convert.ToRectangle(total_bounds)
+            ' Adds a 20 px margin on every side, so the width and height each grow by 40 before
+            ' rounding.
+            total_rec.Inflate(20, 20)
+            total_rec = RoundBox(total_rec, tilesize)
+
+            Dim all_tiles As New List(Of EH_ImageTile)
+            ' The loop runs column by column and exits when the remaining width reaches zero, so
+            ' the last column may be narrower. Example: a 2500 px wide box with 1000 px tiles
+            ' gives widths 1000, 1000 and 500. At ic = 3 the width would be -500, so the loop
+            ' stops.
+            For ic As Integer = 0 To Integer.MaxValue
+                Dim x0 As Integer = total_rec.X + ic * tilesize.Width
+                Dim w As Integer = Math.Min(tilesize.Width, total_rec.Right - x0)
+                If w <= 0 Then Exit For
+
+                For ir As Integer = 0 To Integer.MaxValue
+                    Dim y0 As Integer = total_rec.Y + ir * tilesize.Height
+                    Dim h As Integer = Math.Min(tilesize.Height, total_rec.Bottom - y0)
+                    If h <= 0 Then Exit For
+
+                    Dim tile_vp As New EH_Viewport(Viewport)
+                    tile_vp.Width = w
+                    tile_vp.Height = h
+                    ' Each tile sets its own size, zoom and translation, so the bitmap's top-left
+                    ' corner shows the point (x0, y0) of the zoomed bounds.
+                    tile_vp.Zoom = zoom_factor
+                    tile_vp.Tx = -x0
+                    tile_vp.Ty = -y0
+                    tile_vp.ComputeProjection()
+
+                    ' Each call ends with a full Regen of the canvas, so exporting many tiles also
+                    ' redraws the screen once per tile.
+                    Dim tile As Bitmap = GenerateHiResImage(tile_vp, backcolour)
+                    ' A tile that fails to render is skipped, leaving a gap in the (ic, ir) grid
+                    ' rather than shifting later tiles.
+                    If (tile Is Nothing) Then Continue For
+
+                    ' The coordinate is the column and row index of the tile, not a pixel offset.
+                    all_tiles.Add(New EH_ImageTile(tile, New Point(ic, ir)))
+                Next
+            Next
+
+            Return all_tiles
+        End Function
+
+        ''' <summary>
+        ''' Widens the box so the last tile column or row is not a thin sliver, then rounds its size
+        ''' to a multiple of 10. Tile sizes must be positive: a zero tile dimension with a non-empty
+        ''' box throws DivideByZeroException here.
+        ''' </summary>
+        Private Function RoundBox(ByVal box As Rectangle, ByVal tilesize As Size) As Rectangle
+            Dim nx As Integer = tilesize.Width
+            Dim ny As Integer = tilesize.Height
+
+            If box.Width > nx Then
+                Dim m As Integer = box.Width \ nx
+                Dim r As Integer = box.Width - nx * m
+
+                ' Inflate(50, 0) adds 100 to the width, 50 on each side. Example: width 2040 with
+                ' 1000 px tiles leaves r = 40, so the width becomes 2140 and the last column is
+                ' 140 px. When tiles are wider than 200 px, this leaves the last column at least
+                ' 100 px wide. An exact multiple (r = 0) is widened too.
+                If r < 100 Then box.Inflate(50, 0)
+            End If
+
+            If box.Height > ny Then
+                Dim m As Integer = box.Height \ ny
+                Dim r As Integer = box.Height - ny * m
+
+                If r < 100 Then box.Inflate(0, 50)
+            End If
+
+            ' This always adds 10, even when the size is already a multiple. Example: 2140 becomes
+            ' 2150, and 2143 also becomes 2150. Only Width and Height change, so the extra space
+            ' goes on the right and bottom.
+            Dim countX As Integer = box.Width \ 10
+            Dim countY As Integer = box.Height \ 10
+            box.Width = (countX + 1) * 10
+            box.Height = (countY + 1) * 10
+
+            Return box
+        End Function
+
+        Public Function GenerateHiResImage(ByVal vp As EH_Viewport, ByVal bg As Color) As Bitmap
+            ' The live viewport is kept here so the Finally block can put it back, whether drawing
+            ' succeeds or throws.
+            Dim myvp As EH_Viewport = Viewport
+
+            Dim output As Bitmap
+
+            ' For the duration of this call, m_Viewport and m_Graphics point at the tile. The
+            ' Graphics and Viewport properties return these fields, so anything drawing through
+            ' them lands in the output bitmap.
+            m_Viewport = vp
+            output = Nothing
+
+            ' With m_Buffer set to Nothing, any Paint during the export skips Render. The Regen in
+            ' the Finally block then finds no buffer and builds a fresh one at the client size.
+            m_Buffer = Nothing
+            m_BufferGraphics = Nothing
+            m_Graphics = Nothing
+
+            Try
+                ' 32-bit ARGB keeps the alpha of bg, so a transparent back colour gives a
+                ' transparent tile. A zero width or height makes the Bitmap constructor throw;
+                ' that is caught below, and the result is Nothing.
+                output = New Bitmap(vp.Width, vp.Height, Imaging.PixelFormat.Format32bppArgb)
+
+                m_Graphics = Graphics.FromImage(output)
+                m_Graphics.Clear(bg)
+
+                vp.ComputeProjection()
+                vp.ApplyProjection(m_Graphics)
+
+                ' Only the definition channels are drawn into the tile. The background and the
+                ' widgets never appear in exported images.
+                If Not Regen_DrawMiddleGround() Then Return Nothing
+
+                m_Graphics.Flush()
+                m_Graphics.Dispose()
+                m_Graphics = Nothing
+            Catch ex As Exception
+                ' After an exception, output is either Nothing or a partly drawn bitmap, and it is
+                ' still returned.
+                MsgBox("An exception was thrown inside the drawing pipeline:" + ASSERT_Util.lf + "Source: " + ex.Source + ASSERT_Util.lf + "Type: " + ex.Message, MsgBoxStyle.OkOnly, "Grasshopper display error")
+            Finally
+                m_Viewport = myvp
+                m_Graphics = Nothing
+
+                Regen() 'resets the canvas to its original state
+            End Try
+
+            Return output
+        End Function
+
+#End Region
+
+#Region "Event handlers"
+
+        Private Sub Canvas_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+            Try
+                If (KeyDown_Interaction(e)) Then Return
+                If (KeyDown_ActiveWidget(e)) Then Return
+                If (KeyDown_ActiveObject(e)) Then Return
+
+                'When no objects selected, move all objects
+                If (EH_InstanceServer.ActiveDefinition IsNot Nothing) Then
+                    If (e.Alt) Then
+                        ' Alt+arrow nudges the whole definition: Alt alone moves by 1, Alt+Ctrl by
+                        ' 5, Alt+Shift by 10, and Alt+Ctrl+Shift by 20.
+                        Dim key_val As Integer = 1
+                        If (e.Control And e.Shift) Then
+                            key_val = 20
+                        ElseIf (e.Control) Then
+                            key_val = 5
+                        ElseIf (e.Shift) Then
+                            key_val = 10
+                        End If
+
+                        Select Case e.KeyCode
+                            Case Keys.Up
+                                EH_InstanceServer.ActiveDefinition.TranslateObjects(New Size(0, -key_val), True)
+                                Regen()
+                            Case Keys.Down
+                                EH_InstanceServer.ActiveDefinition.TranslateObjects(New Size(0, key_val), True)
+                                Regen()
+                            Case Keys.Left
+                                EH_InstanceServer.ActiveDefinition.TranslateObjects(New Size(-key_val, 0), True)
+                                Regen()
+                            Case Keys.Right
+                                EH_InstanceServer.ActiveDefinition.TranslateObjects(New Size(key_val, 0), True)
+                                Regen()
+                            Case Else
+                                'Do nothing!
+                        End Select
+                    End If
+                End If
+
+            Catch ex As Exception
+                EH_LogServer.AddMessage("An error occured during EH_Canvas::KeyDown()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
+                ASSERT(New Guid("{B060A308-E70E-4211-BC80-3C1789408CD9}"), "An error occured during EH_Canvas::KeyDown()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+            End Try
+        End Sub
+
+        Private Function KeyDown_Interaction(ByVal e As KeyEventArgs) As Boolean
+            If (ActiveInteraction Is Nothing) Then Return False
+
+            ' An active handler swallows the key even when it answers Ignore. Release and
+            ' HandledButNoCaptureRequired consume the key and also end capture. Any other response
+            ' returns False, the default value.
+            Select Case (ActiveInteraction.RespondToKeyDown(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    ActiveInteraction = Nothing
+                    Return True
+            End Select
+        End Function
+
+        Private Function KeyDown_ActiveWidget(ByVal e As KeyEventArgs) As Boolean
+            If (ActiveWidget Is Nothing) Then Return False
+
+            Select Case (ActiveWidget.RespondToKeyDown(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    ActiveWidget = Nothing
+                    Return True
+            End Select
+        End Function
+
+        Private Function KeyDown_ActiveObject(ByVal e As KeyEventArgs) As Boolean
+            If (ActiveObject Is Nothing) Then Return False
+
+            Select Case (ActiveObject.RespondToKeyDown(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    ActiveObject = Nothing
+                    Return True
+            End Select
+        End Function
+
+        Private Sub Canvas_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyUp
+            Try
+                If (KeyUp_Interaction(e)) Then Return
+                If (KeyUp_ActiveWidget(e)) Then Return
+                If (KeyUp_ActiveObject(e)) Then Return
+            Catch ex As Exception
+                EH_LogServer.AddMessage("An error occured during EH_Canvas::KeyUp()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
+                ASSERT(New Guid("{B18D9669-F22F-41df-98C1-F2228764747D}"), "An error occured during EH_Canvas::KeyUp()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+            End Try
+        End Sub
+
+        Private Function KeyUp_Interaction(ByVal e As KeyEventArgs) As Boolean
+            If (ActiveInteraction Is Nothing) Then Return False
+
+            Select Case (ActiveInteraction.RespondToKeyUp(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    ActiveInteraction = Nothing
+                    Return True
+            End Select
+        End Function
+
+        Private Function KeyUp_ActiveWidget(ByVal e As KeyEventArgs) As Boolean
+            If (ActiveWidget Is Nothing) Then Return False
+
+            Select Case (ActiveWidget.RespondToKeyUp(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    ActiveWidget = Nothing
+                    Return True
+            End Select
+        End Function
+
+        Private Function KeyUp_ActiveObject(ByVal e As KeyEventArgs) As Boolean
+            If (ActiveObject Is Nothing) Then Return False
+
+            Select Case (ActiveObject.RespondToKeyUp(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    ActiveObject = Nothing
+                    Return True
+            End Select
+        End Function
+
+        Private Sub Canvas_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.MouseLeave
+            Try
+                ' Only a tooltip owned by this canvas is cleared, so tooltips from other controls
+                ' survive.
+                m_TooltipTracker.Stop()
+                If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
+            Catch ex As Exception
+                EH_LogServer.AddMessage("An error occured during EH_Canvas::MouseLeave()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
+                ASSERT(New Guid("{7592AED7-0513-45e2-95D6-0B14507EB7DA}"), "An error occured during EH_Canvas::MouseLeave()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+            End Try
+        End Sub
+
+        Private Sub Canvas_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles Me.DragEnter
+            ' The text must parse as a Guid and the component server must emit an object for it.
+            ' An instance is created just for this test, and a parse failure falls through to the
+            ' file-drop check.
+            If (e.Data.GetDataPresent(DataFormats.Text)) Then
+                Try
+                    Dim src As String = e.Data.GetData(DataFormats.Text)
+                    Dim uuid As New Guid(src)
+                    Dim obj As IEH_DefinitionObject = EH_InstanceServer.ComponentServer.EmitObject(uuid)
+
+                    If (obj Is Nothing) Then
+                        e.Effect = DragDropEffects.None
+                    Else
+                        e.Effect = DragDropEffects.Copy
+                    End If
+
+                    Return
+                Catch ex As Exception
+
+                End Try
+            End If
+
+            If (e.Data.GetDataPresent(DataFormats.FileDrop)) Then
+                Try
+                    Dim src() As String = e.Data.GetData(DataFormats.FileDrop)
+
+                    ' An empty file list is refused.
+                    If (src.Length = 0) Then GoTo neg_effect
+                    e.Effect = DragDropEffects.Copy
+
+                    Return
+                Catch ex As Exception
+
+                End Try
+            End If
+
+neg_effect:
+            e.Effect = DragDropEffects.None
+        End Sub
+
+        ''' <summary>
+        ''' Default drop behaviour accepts both text (to spawn a new object)
+        ''' and filenames (to open the file).
+        ''' </summary>
+        ''' <param name="sender"></param>
+        ''' <param name="e"></param>
+        ''' <remarks></remarks>
+        Private Sub Canvas_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles Me.DragDrop
+            If (e.Data.GetDataPresent(DataFormats.Text)) Then
+                Try
+                    Dim sData As String = e.Data.GetData(DataFormats.Text)
+                    Dim uuid As New Guid(sData)
+
+                    'Figure out where the drop was made
+                    Dim canvas_loc As Point = PointToClient(New Point(e.X, e.Y))
+                    Dim canvas_vec As PointF = m_Viewport.UnprojectPoint(canvas_loc)
+
+                    'Create an instance of the object...
+                    InstantiateNewObject(uuid, canvas_vec, True)
+                    Regen()
+                Catch ex As Exception
+                    EH_LogServer.AddMessage("An error occured during EH_Canvas::DragDrop()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
+                    ASSERT(New Guid("{C4B2852E-26A5-4bca-9204-76C344A21EA8}"), "An error occured during EH_Canvas::DragDrop()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+                End Try
+            End If
+
+            ' There is no Return after the text branch, so data carrying both text and a file list
+            ' runs through both branches.
+            If (e.Data.GetDataPresent(DataFormats.FileDrop)) Then
+                Try
+                    Dim srcs() As String = e.Data.GetData(DataFormats.FileDrop)
+
+                    If (srcs.Length = 0) Then Return
+
+                    'Only one file was dragged onto the canvas
+                    If (srcs.Length = 1) Then
+
+                        'In case of a single GH / GHX, always ask how to proceed
+                        Dim extension As String = System.IO.Path.GetExtension(srcs(0)).ToLowerInvariant()
+                        ' The extension is lowercased so that ".GH" and ".GHX" also match.
+                        Select Case (extension)
+                            Case ".gh", ".ghx"
+                                GoTo AlwaysAskUser
+                        End Select
+
+                        ' The object under the cursor gets first refusal; only then is the file
+                        ' handled by its extension.
+                        If (HandleObjectDropTarget(srcs(0))) Then Return
+                        If (HandleSpecialDropTarget(srcs(0))) Then Return
+
+                        MessageBox.Show("I have no idea what you want me to do.", "File Drop confusion", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        Return
+                    End If
+
+' A drop of several files always comes here, and so does a single .gh or .ghx file.
+AlwaysAskUser:
+                    Dim dlgAction As New EH_FileDragDropOptions()
+                    EH_WindowsFormUtil.CenterFormOnCursor(dlgAction, True)
+                    Dim rc As DialogResult = dlgAction.ShowDialog()
+                    If (rc <> Windows.Forms.DialogResult.OK) Then Return
+
+                    Select Case (dlgAction.FileOption)
+                        Case EH_FileDragDropOptions.FileDragDropOption.Open
+                            Canvas_DragDrop_OpenFiles(srcs)
+                        Case EH_FileDragDropOptions.FileDragDropOption.Merge
+                            Canvas_DragDrop_MergeFiles(srcs)
+                        Case EH_FileDragDropOptions.FileDragDropOption.Reference
+                            ' The Reference option only raises an assert; nothing is opened.
+                            ASSERT(New Guid("{5EE24677-9409-43c4-9F10-D547ADC65326}"), "Reference option is not yet available.")
+                        Case EH_FileDragDropOptions.FileDragDropOption.Examine
+                            Canvas_DragDrop_ExamineFiles(srcs)
+                    End Select
+                Catch ex As Exception
+                End Try
+            End If
+        End Sub
+
+        Private Function HandleObjectDropTarget(ByVal file_path As String) As Boolean
+            Dim def = EH_InstanceServer.ActiveDefinition
+            If (def Is Nothing) Then Return False
+
+            Dim canvas_vec As PointF = Viewport.UnprojectPoint(PointToClient(Windows.Forms.Cursor.Position))
+            Dim attr As IEH_Attributes = def.FindAttribute(canvas_vec, False)
+            If (attr Is Nothing) Then Return False
+
+            Dim parent As IEH_DefinitionObject = attr.Owner
+            If (TypeOf parent Is IEH_FileDropTarget) Then
+                Dim ft As IEH_FileDropTarget = parent
+
+                ' An accepting target's HandleDrop result decides; False falls through to the
+                ' extension handling.
+                If (ft.AcceptableFile(file_path)) Then Return ft.HandleDrop(file_path, canvas_vec)
+            End If
+
+            Return False
+        End Function
+
+        Private Function HandleSpecialDropTarget(ByVal filename As String) As Boolean
+            Try
+                Dim src_point As PointF = PointToClient(Cursor.Position)
+                Dim canvasVector As PointF = m_Viewport.UnprojectPoint(src_point)
+                Dim xt As String = System.IO.Path.GetExtension(filename)
+
+                'Determine whether the file is understood by the image loading code
+                If (xt.Equals(".bmp", StringComparison.OrdinalIgnoreCase)) Then GoTo load_image
+                If (xt.Equals(".png", StringComparison.OrdinalIgnoreCase)) Then GoTo load_image
+                If (xt.Equals(".gif", StringComparison.OrdinalIgnoreCase)) Then GoTo load_image
+                If (xt.Equals(".jpg", StringComparison.OrdinalIgnoreCase)) Then GoTo load_image
+                If (xt.Equals(".jpeg", StringComparison.OrdinalIgnoreCase)) Then GoTo load_image
+                GoTo check_mesh_data
+
+load_image:
+                Dim img_sampler As EH_ImageSampler = Nothing
+                Try
+                    img_sampler = New EH_ImageSampler(filename)
+                Catch ex As System.Exception
+                    MessageBox.Show("Image could not be loaded. Are you certain it is not corrupt?", "Image loading error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    ' This returns True even on failure, so the caller does not also show the
+                    ' confusion message.
+                    Return True
+                End Try
+
+                ' The object is added with bUpdate False, and ExpireSolution runs only after it is
+                ' in the definition.
+                InstantiateNewObject(img_sampler, canvasVector, False)
+                img_sampler.ExpireSolution(True)
+                Return True
+
+check_mesh_data:
+                If (EH_ReadFileComponent.IsAcceptableFileFormat(filename)) Then
+                    Dim read_comp As New EH_ReadFileComponent(filename)
+                    InstantiateNewObject(read_comp, canvasVector, False)
+                    read_comp.ExpireSolution(True)
+                    Return True
+                End If
+
+            Catch ex As Exception
+            End Try
+
+            Return False
+        End Function
+
+        Private Sub Canvas_DragDrop_OpenFiles(ByVal filepaths() As String)
+            For Each path As String In filepaths
+                Try
+                    Dim wrapper As New EH_DefinitionIOWrapper(False)
+                    ' Unreadable files are skipped silently.
+                    If (Not wrapper.ReadFromFile(path)) Then Continue For
+
+                    ' Each file replaces the active definition in turn, so with several files the
+                    ' last readable one stays active.
+                    EH_InstanceServer.DefinitionServer.ActiveDefinition = wrapper.Definition
+                    EH_InstanceServer.DefinitionServer.ActiveDefinition.IsModified = False
+                    wrapper.Definition = Nothing
+                    wrapper = Nothing
+
+                    EH_InstanceServer.RegenCanvas()
+                    ' IsModified is cleared again after RegenCanvas, so the opened file reads as
+                    ' unmodified afterwards.
+                    EH_InstanceServer.ActiveDefinition.IsModified = False
+                Catch ex As Exception
+                    'Shush IEH_Archivable(this)->Deserialize_List()' will announce that it encountered garbage data
+                End Try
+            Next
+
+            ' A single new solution and a single round of events follow all the files, not one per
+            ' file.
+            If (EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then EH_InstanceServer.DefinitionServer.ActiveDefinition.NewSolution(True)
+
+            EH_InstanceServer.DefinitionServer.OnDefinitionListChanged()
+            EH_InstanceServer.DefinitionServer.OnNewActiveDefinition(Nothing)
+        End Sub
+
+        Private Sub Canvas_DragDrop_MergeFiles(ByVal filepaths() As String)
+            ' raise_events is True only when no definition existed; it is then created with events
+            ' muted and announced after the merge.
+            Dim raise_events As Boolean = (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition)
+            If (raise_events) Then
+                EH_InstanceServer.DefinitionServer.RaiseEvents = False
+                EH_InstanceServer.DefinitionServer.CreateNewActiveDefinition(Me.Viewport)
+                EH_InstanceServer.DefinitionServer.RaiseEvents = True
+            End If
+
+            For Each path As String In filepaths
+                Try
+                    Dim wrapper As New EH_DefinitionIOWrapper(False)
+                    If (Not wrapper.ReadFromFile(path)) Then Continue For
+
+                    EH_InstanceServer.DefinitionServer.ActiveDefinition.MergeDefinition(wrapper.Definition, True)
+                    wrapper.Definition = Nothing
+                    wrapper = Nothing
+
+                    EH_InstanceServer.ActiveDefinition.IsModified = False
+                Catch ex As Exception
+                    'Shush IEH_Archivable(this)->Deserialize_List()' will announce that it encountered garbage data
+                End Try
+            Next
+
+            EH_InstanceServer.RegenCanvas()
+            If (EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then EH_InstanceServer.DefinitionServer.ActiveDefinition.NewSolution(True)
+
+            If (raise_events) Then
+                EH_InstanceServer.DefinitionServer.OnDefinitionListChanged()
+                EH_InstanceServer.DefinitionServer.OnNewActiveDefinition(Nothing)
+            End If
+        End Sub
+
+        Private Sub Canvas_DragDrop_ExamineFiles(ByVal filepaths() As String)
+            ' Solutions stay disabled after the files open, which keeps the red border and lock
+            ' icon on screen.
+            EH_Definition.EnableSolutions = False
+            Canvas_DragDrop_OpenFiles(filepaths)
+        End Sub
+
+        Private Sub EH_Canvas_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseWheel
+            Try
+                Dim ev As New EH_CanvasMouseEvent(m_Viewport, e)
+                m_Viewport.DollyZoom(ev)
+                Regen()
+            Catch ex As Exception
+                EH_LogServer.AddMessage("An error occured during EH_Canvas::MouseWheel()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
+                ASSERT(New Guid("{2B0FB0EC-4EAF-4936-B8AA-D240EA2817F5}"), "An error occured during EH_Canvas::MouseWheel()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+            End Try
+        End Sub
+
+        Public Function InstantiateNewObject(ByVal uuid As Guid, ByVal at As PointF, ByVal bUpdate As Boolean) As Boolean
+            Return InstantiateNewObject(EH_InstanceServer.ComponentServer.EmitObject(uuid), at, bUpdate)
+        End Function
+
+        Public Function InstantiateNewObject(ByVal obj As IEH_DefinitionObject, ByVal at As PointF, ByVal bUpdate As Boolean) As Boolean
+            Try
+                If (obj Is Nothing) Then Return False
+
+                ' Objects emitted without attributes get stand-alone ones, because positioning
+                ' below reads Attributes.
+                If (obj.Attributes Is Nothing) Then
+                    obj.CreateStandAloneAttributes()
+                End If
+
+                ' When no definition exists, one is created with events muted. The definition-list
+                ' and active-definition events are then raised once, after the object has been
+                ' added.
+                Dim bRaiseEvents As Boolean = (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition)
+                If (bRaiseEvents) Then
+                    EH_InstanceServer.DefinitionServer.RaiseEvents = False
+                    EH_InstanceServer.DefinitionServer.CreateNewActiveDefinition(Viewport)
+                    EH_InstanceServer.DefinitionServer.RaiseEvents = True
+                End If
+
+                ' Positioning takes two passes. The first guess uses the bounding box before
+                ' layout. Layout may change the box, so the pivot is then shifted by the offset
+                ' between the point at and the real box centre. Example: with at = (100, 100),
+                ' suppose layout gives a box from (70, 80) to (140, 120). Its centre is (105,
+                ' 100), so the pivot moves by (-5, 0).
+                obj.Attributes.Pivot = New PointF(at.X - (0.5F * obj.Attributes.BoundingBox.Width), at.Y - (0.5F * obj.Attributes.BoundingBox.Height))
+                obj.Attributes.ExpireLayout()
+                obj.Attributes.Layout()
+
+                Dim bbox As RectangleF = obj.Attributes.BoundingBox
+                Dim offset_x As Single = at.X - (0.5F * (bbox.Left + bbox.Right))
+                Dim offset_y As Single = at.Y - (0.5F * (bbox.Top + bbox.Bottom))
+                obj.Attributes.Pivot += New SizeF(offset_x, offset_y)
+                obj.Attributes.ExpireLayout()
+
+                EH_InstanceServer.DefinitionServer.ActiveDefinition.AddObject(obj, bUpdate)
+                EH_LogServer.AddMessage("New component added to structure: " + obj.Name, EH_RuntimeMessageType.Info)
+
+                If (bRaiseEvents) Then
+                    EH_InstanceServer.DefinitionServer.OnDefinitionListChanged()
+                    EH_InstanceServer.DefinitionServer.OnNewActiveDefinition(Nothing)
+                End If
+
+                Return True
+            Catch ex As Exception
+                ' Any exception is logged and asserted, and the function then returns False, the
+                ' default value of Boolean.
+                EH_LogServer.AddMessage("An error occured during EH_Canvas::InstantiateNewObject()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
+                ASSERT(New Guid("{D2593BEF-1047-4605-865F-90B9A3D7AB05}"), "An error occured during EH_Canvas::InstantiateNewObject()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+            End Try
+        End Function
+
+        Private Sub EH_Canvas_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
+            Try
+                ' Any press cancels a pending tooltip, and clears a shown one only if this canvas
+                ' owns it.
+                m_TooltipTracker.Stop()
+                If (EH_Tooltip.IsOwner(Me)) Then EH_Tooltip.Clear()
+
+                Dim evT As New EH_CanvasMouseEvent(Me.Viewport, e)
+
+                ' Capture holders come first (interaction, widget, object), then uncaptured
+                ' widgets and objects. Only if none of them claims the click does the default
+                ' behaviour start.
+                If (MouseDown_Interaction(evT)) Then Return
+                If (MouseDown_ActiveWidget(evT)) Then Return
+                If (MouseDown_ActiveObject(evT)) Then Return
+                If (MouseDown_InactiveWidget(evT)) Then Return
+                If (MouseDown_InactiveObject(evT)) Then Return
+                MouseDown_DefaultBehaviour(evT)
+            Catch ex As Exception
+                EH_LogServer.AddMessage("An error occured during EH_Canvas::MouseDown()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
+                ASSERT(New Guid("{24484A5E-F272-48bb-A431-150DBDCA91FC}"), "An error occured during EH_Canvas::MouseDown()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+            End Try
+        End Sub
+
+        Private Function MouseDown_Interaction(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (m_Interaction Is Nothing) Then Return False
+
+            Select Case (m_Interaction.RespondToMouseDown(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    ' IsActive is read before clearing, because the setter destroys the
+                    ' interaction. An interaction that releases while inactive lets the event fall
+                    ' through to the later handlers.
+                    If (ActiveInteraction.IsActive) Then
+                        ActiveInteraction = Nothing
+                        Return True
+                    Else
+                        ActiveInteraction = Nothing
+                        Return False
+                    End If
+            End Select
+        End Function
+
+        Private Function MouseDown_ActiveWidget(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (ActiveWidget Is Nothing) Then Return False
+
+            Select Case (ActiveWidget.RespondToMouseDown(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    ActiveWidget = Nothing
+                    Return True
+            End Select
+
+            Return False
+        End Function
+
+        Private Function MouseDown_InactiveWidget(ByVal e As EH_CanvasMouseEvent) As Boolean
+            ' The first visible widget in list order that does not answer Ignore takes the click.
+            ' Unlike the move and double-click paths, there is no Contains check here, so each
+            ' widget must do its own hit test.
+            For Each w As IEH_CanvasWidget In m_Widgets
+                If (Not w.Visible) Then Continue For
+
+                Select Case (w.RespondToMouseDown(Me, e))
+                    Case EH_ObjectResponse.Ignore
+                        'Continue and do nothing, a widget did not want to claim the mouse-down event
+                    Case EH_ObjectResponse.Capture
+                        ActiveWidget = w
+                        Return True
+                    Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                        Return True
+                End Select
+            Next
+
+            Return False
+        End Function
+
+        Private Function MouseDown_ActiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (ActiveObject Is Nothing) Then Return False
+
+            Select Case (ActiveObject.RespondToMouseDown(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    ActiveObject = Nothing
+                    Return True
+            End Select
+
+            Return False
+        End Function
+
+        Private Function MouseDown_InactiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then Return False
+
+            Dim attr As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(e.CanvasLocation, False)
+            If (attr Is Nothing) Then Return False
+
+            ' Ignore lets the click fall through to the default behaviour.
+            Select Case (attr.Owner.RespondToMouseDown(Me, e))
+                Case EH_ObjectResponse.Ignore
+                    Return False
+                Case EH_ObjectResponse.Capture
+                    ActiveObject = attr.Owner
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    Return True
+            End Select
+
+            Return False
+        End Function
+
+        Private Function MouseDown_DefaultBehaviour(ByVal e As EH_CanvasMouseEvent) As Boolean
+            Select Case (e.Button)
+                Case Windows.Forms.MouseButtons.Right
+                    ' This is an exact comparison, so Ctrl+Shift+right-drag pans instead of
+                    ' zooming.
+                    If Windows.Forms.Control.ModifierKeys = Windows.Forms.Keys.Control Then
+                        'Handle right-click + ctrl to ctrl-zoom
+                        ActiveInteraction = New EH_ZoomInteraction(Me, e)
+                    Else
+                        ActiveInteraction = New EH_PanInteraction(Me, e)
+                    End If
+
+                Case Windows.Forms.MouseButtons.Left
+                    If (EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then
+                        Dim shift As Boolean = ((Windows.Forms.Control.ModifierKeys And Windows.Forms.Keys.Shift) = Keys.Shift)
+                        Dim ctrl As Boolean = ((Windows.Forms.Control.ModifierKeys And Windows.Forms.Keys.Control) = Keys.Control)
+                        ' Alt alone skips selection so the current selection can be dragged. Alt
+                        ' with other modifiers still selects.
+                        If (Windows.Forms.Control.ModifierKeys = Windows.Forms.Keys.Alt) Then GoTo drag_behaviour
+
+                        Dim sel_res As EH_StructureResult = EH_InstanceServer.DefinitionServer.ActiveDefinition.Select(e.CanvasLocation, shift, ctrl)
+                        ' The host document is regenerated only when the selection actually
+                        ' changed.
+                        If (sel_res = EH_StructureResult.Changed) Then
+                            Regen()
+                            RMA.Rhino.RhUtil.RhinoApp().ActiveDoc().Regen()
+                        End If
+
+drag_behaviour:
+                        Dim attr_body As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(e.CanvasLocation, False)
+                        Dim attr_grip As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttributeByGrip(e.CanvasLocation, False, GH_AttributeGrips.Input)
+
+                        If (attr_body IsNot Nothing) Then
+                            ' A click that hits both the body and an input grip of the same
+                            ' attributes starts a wire rather than a drag.
+                            If (attr_grip Is attr_body) Then
+                                ActiveInteraction = New EH_DrawWireInteraction(Me, e, attr_body.Owner)
+                            Else
+                                'Only allow object dragging if we have objects that can actually be dragged
+                                Dim drag_int As New EH_DragInteraction(Me, e)
+                                ' No interaction starts when nothing can be dragged. The caller
+                                ' ignores this return value.
+                                If (drag_int.AttributeCount = 0) Then Return False
+                                ActiveInteraction = drag_int
+                            End If
+                        ElseIf (attr_grip IsNot Nothing) Then
+                            'If we clicked on an input param, then clicking and dragging out a wire
+                            ActiveInteraction = New EH_DrawWireInteraction(Me, e, attr_grip.Owner)
+                        Else
+                            ActiveInteraction = New EH_WindowSelectInteraction(Me, e)
+                        End If
+                    Else
+                        ActiveInteraction = New EH_WindowSelectInteraction(Me, e)
+                    End If
+            End Select
+
+            Return True
+        End Function
+
+        Private Sub Canvas_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
+            Try
+                Dim evT As New EH_CanvasMouseEvent(Me.Viewport, e)
+
+                If (MouseUp_Interaction(evT)) Then Return
+                If (MouseUp_ActiveWidget(evT)) Then Return
+                If (MouseUp_ActiveObject(evT)) Then Return
+                If (MouseUp_InactiveObject(evT)) Then Return
+
+                ' A right click reaches this point only when every handler above declined it,
+                ' including a pan interaction that released while no longer active.
+                If (e.Button = Windows.Forms.MouseButtons.Right) Then
+                    If (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then Return
+
+                    Dim attr As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(m_Viewport.UnprojectPoint(e.Location), False)
+                    If (attr Is Nothing) Then Return
+
+                    Dim strip As New System.Windows.Forms.ContextMenuStrip()
+                    attr.Owner.AppendToInstanceMenu(strip)
+                    ' The menu is shown only when the object added at least one item. Any running
+                    ' interaction is ended first.
+                    If (strip.Items.Count > 0) Then
+                        If (ActiveInteraction IsNot Nothing) Then
+                            ActiveInteraction.Destroy()
+                            ActiveInteraction = Nothing
+                        End If
+
+                        strip.Show(Me, e.Location)
+                    End If
+                End If
+            Catch ex As Exception
+                EH_LogServer.AddMessage("An error occured during EH_Canvas::MouseUp()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
+                ASSERT(New Guid("{87543B20-8BC8-4860-AAC4-6833AC6E8A08}"), "An error occured during EH_Canvas::MouseUp()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+            End Try
+        End Sub
+
+        Private Function MouseUp_Interaction(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (ActiveInteraction Is Nothing) Then Return False
+
+            Select Case (ActiveInteraction.RespondToMouseUp(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    If (ActiveInteraction.IsActive) Then
+                        ActiveInteraction = Nothing
+                        Return True
+                    Else
+                        ActiveInteraction = Nothing
+                        Return False
+                    End If
+            End Select
+        End Function
+
+        Private Function MouseUp_ActiveWidget(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (ActiveWidget Is Nothing) Then Return False
+
+            Select Case (ActiveWidget.RespondToMouseUp(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    ActiveWidget = Nothing
+                    Return True
+            End Select
+
+            Return False
+        End Function
+
+        Private Function MouseUp_ActiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (ActiveObject Is Nothing) Then Return False
+
+            Select Case (ActiveObject.RespondToMouseUp(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    ActiveObject = Nothing
+                    Return True
+            End Select
+
+            Return False
+        End Function
+
+        Private Function MouseUp_InactiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then Return False
+
+            Dim attr As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(e.CanvasLocation, False)
+            If (attr Is Nothing) Then Return False
+
+            Select Case (attr.Owner.RespondToMouseUp(Me, e))
+                Case EH_ObjectResponse.Ignore
+                    Return False
+                Case EH_ObjectResponse.Capture
+                    ActiveObject = attr.Owner
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    Return True
+            End Select
+
+            Return False
+        End Function
+
+        Protected WithEvents m_TooltipTracker As New EH_TooltipDelayTracker()
+        ''' <summary>
+        ''' -1 means the setting has not been read yet.
+        ''' </summary>
+        Protected m_TooltipDelay As Integer = -1
+
+        Public ReadOnly Property TooltipDelay() As Integer
+            Get
+                If (Me.DesignMode) Then Return -1
+                ' The setting is read lazily with a default of 350. A negative stored value yields
+                ' 0 and is read again on every call, because the field stays negative.
+                If (m_TooltipDelay < 0) Then m_TooltipDelay = EH_InstanceServer.SettingsServer.GetValue("Canvas.TooltipDelay", 350)
+                If (m_TooltipDelay < 0) Then Return 0
+                Return m_TooltipDelay
+            End Get
+        End Property
+
+        Protected Sub OnDelayExpired(ByVal sender As EH_TooltipDelayTracker, ByVal e As EH_TooltipDelayTrackerEventArgs)
+            'Do not disturb user menus
+            If (Control.MouseButtons <> Windows.Forms.MouseButtons.None) Then
+
+                If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
+                Return
+
+            End If
+
+            If (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then
+
+                If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
+                Return
+
+            End If
+
+            ' If the cursor has moved since the delay started, the tooltip is cancelled rather
+            ' than shown in the wrong place.
+            If (Windows.Forms.Cursor.Position <> e.CursorAtStart) Then
+
+                If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
+                Return
+
+            End If
+
+            Dim canvas_loc As PointF = Viewport.UnprojectPoint(PointToClient(Cursor.Position))
+            Dim attr As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(canvas_loc, False)
+            If (attr Is Nothing) Then
+
+                If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
+                Return
+
+            End If
+            ' Attributes found here must implement IEH_TooltipAwareObject; CType throws otherwise.
+            If (Not CType(attr, IEH_TooltipAwareObject).TooltipEnabled) Then
+
+                If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
+                Return
+
+            End If
+
+            ' When the shown tooltip already belongs to these attributes, it is only repositioned
+            ' rather than rebuilt.
+            If EH_Tooltip.IsTag(attr) Then
+                EH_Tooltip.Adjust()
+            Else
+                Dim aware_ob As IEH_TooltipAwareObject = CType(attr, IEH_TooltipAwareObject)
+
+                ' A point outside the tooltip area leaves any current tooltip as it is.
+                If (Not aware_ob.IsTtipPoint(canvas_loc)) Then
+
+                    'It is what it is.
+                    Return
+
+                End If
+
+                Dim title, description, examples As String
+                Dim icon As Bitmap
+
+                title = Nothing : description = Nothing : examples = Nothing
+                icon = (Nothing)
+
+                ' The tag is set before the data, so the next expiry over the same attributes
+                ' takes the Adjust path.
+                If (Not aware_ob.TooltipSetup(title, description, examples, icon, canvas_loc)) Then Return
+
+                'Only set in here.
+                EH_Tooltip.Tag = attr
+                EH_Tooltip.SetToolTipData(Me, title, description, examples, icon, Nothing)
+            End If
+        End Sub
+
+        Protected Sub TooltipTrackerExpired(ByVal sender As EH_TooltipDelayTracker, ByVal e As EH_TooltipDelayTrackerEventArgs) Handles m_TooltipTracker.DelayExpired
+            ' Holding Alt suppresses tooltips.
+            If (Control.ModifierKeys = Keys.Alt) Then Return
+            BeginInvoke(New EH_TooltipDelayTracker.OnDelayExpired(AddressOf OnDelayExpired), sender, e)         'This needs to be done to allow re-entrant functionality.
+        End Sub
+
+        Private Sub Canvas_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
+            Try
+                Dim evT As New EH_CanvasMouseEvent(Me.Viewport, e)
+
+                If (MouseMove_Interaction(evT)) Then Return
+                If (MouseMove_ActiveWidget(evT)) Then Return
+                If (MouseMove_ActiveObject(evT)) Then Return
+                If (MouseMove_InactiveWidget(evT)) Then Return
+                If (MouseMove_InactiveObject(evT)) Then Return
+
+                If (Cursor <> Windows.Forms.Cursors.Default) Then Cursor = Windows.Forms.Cursors.Default
+
+                If (e.Button = Windows.Forms.MouseButtons.None) Then
+                    ' When the tracker already started from this exact position, a repeated move
+                    ' event there does not restart the delay.
+                    If (m_TooltipTracker.TrackFrom = Windows.Forms.Cursor.Position) Then Return
+                    If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
+                    m_TooltipTracker.Start(TooltipDelay)
+                Else
+                    ' Holding any button stops tooltip tracking for the whole move.
+                    m_TooltipTracker.Stop()
+                    If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
+                End If
+            Catch ex As Exception
+                EH_LogServer.AddMessage("An error occured during EH_Canvas::MouseMove()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
+                ASSERT(New Guid("{AE519D08-EA10-4548-A4B9-9D4F94C95339}"), "An error occured during EH_Canvas::MouseMove()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+            End Try
+        End Sub
+
+        Private Function MouseMove_Interaction(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (ActiveInteraction Is Nothing) Then Return False
+
+            Select Case (m_Interaction.RespondToMouseMove(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    If (ActiveInteraction.IsActive) Then
+                        ActiveInteraction = Nothing
+                        Return True
+                    Else
+                        ActiveInteraction = Nothing
+                        Return False
+                    End If
+            End Select
+        End Function
+
+        Private Function MouseMove_ActiveWidget(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (ActiveWidget Is Nothing) Then Return False
+
+            Select Case (ActiveWidget.RespondToMouseMove(Me, e))
+                ' During moves, HandledButNoCaptureRequired keeps the widget captured; only
+                ' Release ends capture. The same holds for ActiveObject below.
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture, EH_ObjectResponse.HandledButNoCaptureRequired
+                    Return True
+                Case EH_ObjectResponse.Release
+                    ActiveWidget = Nothing
+                    Return True
+            End Select
+        End Function
+
+        Private Function MouseMove_InactiveWidget(ByVal e As EH_CanvasMouseEvent) As Boolean
+            For Each w As IEH_CanvasWidget In m_Widgets
+                If (Not w.Visible) Then Continue For
+                ' Unlike mouse-down, move events reach only widgets that contain the point.
+                If (Not w.Contains(e.CanvasLocation)) Then Continue For
+
+                Select Case (w.RespondToMouseMove(Me, e))
+                    Case EH_ObjectResponse.Ignore
+                        'Continue and do nothing, a widget did not want to claim the mouse-move event
+                    Case EH_ObjectResponse.Capture
+                        ActiveWidget = w
+                        Return True
+                    Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                        Return True
+                End Select
+            Next
+
+            Return False
+        End Function
+
+        Private Function MouseMove_ActiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (ActiveObject Is Nothing) Then Return False
+
+            Select Case (ActiveObject.RespondToMouseMove(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture, EH_ObjectResponse.HandledButNoCaptureRequired
+                    Return True
+                Case EH_ObjectResponse.Release
+                    ActiveObject = Nothing
+                    Return True
+            End Select
+
+            Return False
+        End Function
+
+        Private Function MouseMove_InactiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then Return False
+
+            Dim attr As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(e.CanvasLocation, False)
+            If (attr Is Nothing) Then Return False
+
+            Select Case (attr.Owner.RespondToMouseMove(Me, e))
+                Case EH_ObjectResponse.Ignore
+                    Return False
+                Case EH_ObjectResponse.Capture
+                    ActiveObject = attr.Owner
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    Return True
+            End Select
+
+            Return False
+        End Function
+
+        Private Sub EH_Canvas_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDoubleClick
+            Try
+                Dim evT As New EH_CanvasMouseEvent(Me.Viewport, e)
+                Dim attr_handled As Boolean = False
+
+                ' The hit test is taken before dispatch, so the search box opens only over empty
+                ' canvas, whatever the handlers do afterwards.
+                If (EH_InstanceServer.DefinitionServer.ActiveDefinition IsNot Nothing) Then
+                    Dim attr As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(evT.CanvasLocation, False)
+                    attr_handled = (attr IsNot Nothing)
+                    attr = Nothing
+                End If
+
+                If (DoubleClick_Interaction(evT)) Then Return
+                If (DoubleClick_ActiveWidget(evT)) Then Return
+                If (DoubleClick_ActiveObject(evT)) Then Return
+                If (DoubleClick_InactiveWidget(evT)) Then Return
+                If (DoubleClick_InactiveObject(evT)) Then Return
+
+                If (Not attr_handled) Then ShowComponentSearchBox()
+            Catch ex As Exception
+                EH_LogServer.AddMessage("An error occured during EH_Canvas::MouseDoubleClick()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
+                ASSERT(New Guid("{6460CCC4-EF70-4d24-B969-57E6714B6C1C}"), "An error occured during EH_Canvas::MouseDoubleClick()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+            End Try
+        End Sub
+
+        Private Function DoubleClick_Interaction(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (ActiveInteraction Is Nothing) Then Return False
+
+            ' An interaction that is no longer active is discarded and does not see the double
+            ' click.
+            If (Not ActiveInteraction.IsActive) Then
+                ActiveInteraction = Nothing
+                Return False
+            End If
+
+            Select Case (m_Interaction.RespondToMouseDoubleClick(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    If (ActiveInteraction.IsActive) Then
+                        ActiveInteraction = Nothing
+                        Return True
+                    Else
+                        ActiveInteraction = Nothing
+                        Return False
+                    End If
+            End Select
+        End Function
+
+        Private Function DoubleClick_ActiveWidget(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (ActiveWidget Is Nothing) Then Return False
+
+            Select Case (ActiveWidget.RespondToMouseDoubleClick(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    ActiveWidget = Nothing
+                    Return True
+            End Select
+        End Function
+
+        Private Function DoubleClick_InactiveWidget(ByVal e As EH_CanvasMouseEvent) As Boolean
+            For Each w As IEH_CanvasWidget In m_Widgets
+                If (Not w.Visible) Then Continue For
+                If (Not w.Contains(e.CanvasLocation)) Then Continue For
+
+                Select Case (w.RespondToMouseDoubleClick(Me, e))
+                    Case EH_ObjectResponse.Ignore
+                        'Continue and do nothing, a widget did not want to claim the DoubleClick event
+                    Case EH_ObjectResponse.Capture
+                        ActiveWidget = w
+                        Return True
+                    Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                        Return True
+                End Select
+            Next
+        End Function
+
+        Private Function DoubleClick_ActiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (ActiveObject Is Nothing) Then Return False
+
+            Select Case (ActiveObject.RespondToMouseDoubleClick(Me, e))
+                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    ActiveObject = Nothing
+                    Return True
+            End Select
+        End Function
+
+        Private Function DoubleClick_InactiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
+            If (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then Return False
+
+            Dim attr As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(e.CanvasLocation, False)
+            If (attr Is Nothing) Then Return False
+
+            Select Case (attr.Owner.RespondToMouseDoubleClick(Me, e))
+                Case EH_ObjectResponse.Ignore
+                    Return False
+                Case EH_ObjectResponse.Capture
+                    ActiveObject = attr.Owner
+                    Return True
+                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    Return True
+            End Select
+        End Function
+
+#Region "Component search"
+
+        ''' <summary>
+        ''' Shows the search box for a component instance at the current cursor location.
+        ''' </summary>
+        ''' <returns>True of the query box was created, false otherwise.</returns>
+        Public Function ShowComponentSearchBox() As Boolean
+            Return ShowComponentSearchBox(Cursor.Position)
+        End Function
+
+        Public Function ShowComponentSearchBox(ByVal at As Point) As Boolean
+            If (EH_InstanceServer.ActiveDefinition IsNot Nothing) Then
+                Dim At_cl As Point = PointToClient(at)
+                Dim At_cv As PointF = Viewport.UnprojectPoint(At_cl)
+                ' Refuses to open when an object is found within 10 of the point; without a
+                ' definition it always opens.
+                Dim AtObj As IEH_DefinitionObject = EH_InstanceServer.ActiveDefinition.FindObject(At_cv, 10)
+                If (AtObj IsNot Nothing) Then Return False
+            End If
+
+            Dim sdlg As New EH_PopupSearchDialog()
+            ' at is in screen coordinates. The dialog is modeless and owned by the parent form.
+            sdlg.BasePoint = at
+            sdlg.Show(FindForm())
+
+            Return True
+        End Function
+
+#End Region
+
+#End Region
+
+    End Class
+End Namespace

@@ -1,0 +1,166 @@
+Imports System.Drawing
+Imports System.Windows.Forms
+
+Imports Grasshopper.Kernel
+Imports Grasshopper.Plugin.EH_InstanceServer
+
+Imports RMA.OpenNURBS
+Imports RMA.Rhino
+Imports System.Drawing.Drawing2D
+
+Namespace Grasshopper.GUI.Canvas.Interaction
+''' <summary>
+''' Rubber-band selection. Dragging to the right makes a window box and dragging to the left a
+''' dashed crossing box. On mouse up, Shift adds to the selection, Control removes from it, and no
+''' modifier replaces it.
+''' </summary>
+Public Class EH_WindowSelectInteraction
+  Inherits EH_AbstractInteraction
+
+#Region "Nested types"
+  Protected Enum SelectionType
+    Replace
+    AddTo
+    RemoveFrom
+  End Enum
+#End Region
+
+#Region "Members"
+  Protected m_bCrossingBox As EH_PickBox = EH_PickBox.Window
+  Protected m_SelType As SelectionType = SelectionType.Replace
+  Protected m_NewCursor As Boolean = False
+  Protected m_SelBox As Rectangle
+#End Region
+
+#Region "Contructor"
+  Public Sub New(ByVal iParent As EH_Canvas, ByVal mEvent As EH_CanvasMouseEvent)
+    MyBase.New(iParent, mEvent, True)
+  End Sub
+#End Region
+
+#Region "Methods"
+  Protected Sub UpdateExtentsStyle()
+
+    Dim newEntityType As SelectionType
+    ' The modifier test is exact equality, so holding Shift and Control together falls back to
+    ' Replace.
+    If Control.ModifierKeys = Keys.Shift Then
+      newEntityType = SelectionType.AddTo
+    ElseIf Control.ModifierKeys = Keys.Control Then
+      newEntityType = SelectionType.RemoveFrom
+    Else
+      newEntityType = SelectionType.Replace
+    End If
+
+    ' m_NewCursor makes the first call attach a cursor even though the type starts as Replace.
+    ' After that the cursor only changes when the type changes.
+    If newEntityType <> m_SelType Or m_NewCursor = False Then
+      m_SelType = newEntityType
+      m_NewCursor = True
+      Select Case m_SelType
+        Case SelectionType.Replace
+          CursorServer.AttachCursor(m_Owner, "EH_SelNew")
+        Case SelectionType.AddTo
+          CursorServer.AttachCursor(m_Owner, "EH_SelAdd")
+        Case SelectionType.RemoveFrom
+          CursorServer.AttachCursor(m_Owner, "EH_SelRemove")
+      End Select
+    End If
+
+  End Sub
+
+  Protected Function ToPoint(ByVal pt As PointF) As Point
+    ' Convert.ToInt32 rounds halves to even. For example, 2.5 becomes 2 and 3.5 becomes 4.
+    Dim TempPoint As New Point(Convert.ToInt32(pt.X), Convert.ToInt32(pt.Y))
+    ToPoint = TempPoint
+  End Function
+
+  Public Overrides Function RespondToMouseMove(ByVal sender As EH_Canvas, ByVal e As EH_CanvasMouseEvent) As EH_ObjectResponse
+    MyBase.RespondToMouseMove(sender, e)
+    If m_IsActive = False Then Return EH_ObjectResponse.Ignore
+
+    UpdateExtentsStyle()
+
+    ' The union of two zero-size rectangles is the normalized box between the press point and the
+    ' current point, in canvas units, whatever the drag direction.
+    m_SelBox = Rectangle.Union(New Rectangle(Me.ToPoint(m_CanvasMouseDown), New Size(0, 0)), New Rectangle(Me.ToPoint(e.CanvasLocation), New Size(0, 0)))
+    ' Pen width and dash lengths are scaled by ZoomInverse so the outline keeps a constant
+    ' on-screen thickness at any zoom.
+    Dim selPen As New Pen(Color.Black, sender.Viewport.ZoomInverse)
+    If e.CanvasX < m_CanvasMouseDown.X Then
+      selPen.DashPattern = New Single() {2 * sender.Viewport.ZoomInverse, 2 * sender.Viewport.ZoomInverse}
+      m_bCrossingBox = EH_PickBox.Crossing
+    Else
+      m_bCrossingBox = EH_PickBox.Window
+    End If
+    ' The whole canvas is redrawn on each move, then the box is painted on top in canvas
+    ' coordinates once the projection is applied.
+    If sender.Regen_Instantiate Then
+      sender.Regen_DrawBackGround()
+      sender.Regen_DrawMiddleGround()
+      sender.Regen_DrawWidgets()
+      Dim g As Graphics = sender.Graphics
+      sender.Viewport.ApplyProjection(g)
+      Dim selBrush As New SolidBrush(Color.FromArgb(100, 255, 255, 255))
+      g.SmoothingMode = SmoothingMode.None
+      g.FillRectangle(selBrush, m_SelBox)
+      g.DrawRectangle(selPen, m_SelBox)
+      selBrush.Dispose()
+      g = Nothing
+      sender.Regen_Finalize()
+    End If
+    Return EH_ObjectResponse.Ignore
+  End Function
+  Public Overrides Function RespondToMouseUp(ByVal sender As EH_Canvas, ByVal e As EH_CanvasMouseEvent) As EH_ObjectResponse
+    CursorServer.ResetCursor(sender)
+    ' A click that never passed the motion threshold releases without touching the selection.
+    If m_IsActive = False Then Return EH_ObjectResponse.Release
+    If DefinitionServer.IsActiveDefinition = False Then Return EH_ObjectResponse.Release
+
+    If m_SelType = SelectionType.Replace Then
+      'We need to de-select all objects first, then select the objects in the box.
+      DefinitionServer.ActiveDefinition.DeselectAll()
+    End If
+
+    Dim Attributes As IEH_Attributes
+    For Each current As IEH_DefinitionObject In DefinitionServer.ActiveDefinition.Objects
+      Attributes = current.Attributes
+      ' IsPickPoint receives the window or crossing mode chosen from the drag direction.
+      If Attributes.IsPickPoint(m_SelBox, m_bCrossingBox) Then
+        Select Case m_SelType
+          Case SelectionType.Replace, SelectionType.AddTo
+            Attributes.Selected = True
+          Case SelectionType.RemoveFrom
+            Attributes.Selected = False
+        End Select
+      End If
+    Next current
+
+    RhUtil.RhinoApp.ActiveDoc.Regen()
+    Return EH_ObjectResponse.Release
+  End Function
+  Public Overrides Function RespondToKeyDown(ByVal sender As EH_Canvas, ByVal e As System.Windows.Forms.KeyEventArgs) As EH_ObjectResponse
+    Select Case e.KeyCode
+      Case Keys.Escape, Keys.Cancel
+        CursorServer.ResetCursor(sender)
+        Return EH_ObjectResponse.Release
+    End Select
+
+    ' Any other key, including a modifier press, re-evaluates the selection type so the cursor
+    ' follows Shift and Control without mouse movement.
+    UpdateExtentsStyle()
+    Return EH_ObjectResponse.Ignore
+  End Function
+  Public Overrides Function RespondToKeyUp(ByVal sender As EH_Canvas, ByVal e As System.Windows.Forms.KeyEventArgs) As EH_ObjectResponse
+    Select Case e.KeyCode
+      ' Releasing a modifier must also update the type, because RespondToKeyDown only sees
+      ' presses.
+      Case Keys.Shift, Keys.ShiftKey, Keys.Control, Keys.ControlKey
+        UpdateExtentsStyle()
+    End Select
+    Return EH_ObjectResponse.Ignore
+  End Function
+#End Region
+
+End Class
+End Namespace

@@ -1,0 +1,11 @@
+Namespace Grasshopper.GUI
+''' <summary>
+''' Both hooks return nothing, so neither can report failure as a result.
+''' </summary>
+Public Interface IEH_Embeddable
+
+    Sub PrepareForCommit()
+    Sub PrepareForCancel()
+
+End Interface
+End Namespace

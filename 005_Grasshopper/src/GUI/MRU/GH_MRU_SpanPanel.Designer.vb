@@ -1,0 +1,39 @@
+Namespace Grasshopper.GUI.MRU
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class GH_MRU_SpanPanel
+  Inherits UserControl
+
+  'Form overrides dispose to clean up the component list.
+  <System.Diagnostics.DebuggerNonUserCode()> _
+  Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+    Try
+      If disposing AndAlso components IsNot Nothing Then
+        components.Dispose()
+      End If
+    Finally
+      MyBase.Dispose(disposing)
+    End Try
+  End Sub
+
+  'Required by the Windows Form Designer
+  Private components As System.ComponentModel.IContainer
+
+  'Required by the Windows Form Designer
+  <System.Diagnostics.DebuggerStepThrough()> _
+  Private Sub InitializeComponent()
+    Me.SuspendLayout()
+    '
+    'GH_MRU_SpanPanel
+    '
+    Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
+    Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+    Me.DoubleBuffered = True
+    Me.Name = "GH_MRU_SpanPanel"
+    Me.Padding = New System.Windows.Forms.Padding(17, 2, 3, 2)
+    Me.Size = New System.Drawing.Size(154, 65)
+    Me.ResumeLayout(False)
+
+  End Sub
+
+End Class
+End Namespace

@@ -1,0 +1,382 @@
+Option Explicit On
+Imports System.Runtime.InteropServices
+Imports System.Drawing.Imaging
+Imports System.Drawing.Drawing2D
+
+Namespace Grasshopper.Kernel
+  ''' <summary>
+  ''' Locks a 32-bit ARGB bitmap for direct byte access. The bitmap stays locked until ReleaseMemory
+  ''' is called, and the pixel accessors throw after release.
+  ''' </summary>
+  Public NotInheritable Class EH_MemoryBitmap
+
+#Region " Members "
+
+    Protected m_data As BitmapData
+    Protected m_source As Bitmap
+    Protected m_wrap As WrapMode
+    Protected m_W As Integer
+    Protected m_H As Integer
+
+#End Region
+
+#Region " Constructors "
+
+    Public Sub New(ByVal nSource As Bitmap)
+      Me.New(nSource, WrapMode.Clamp, True)
+    End Sub
+
+    Public Sub New(ByVal nSource As Bitmap, ByVal for_reading_only As Boolean)
+      Me.New(nSource, WrapMode.Clamp, for_reading_only)
+    End Sub
+
+    Public Sub New(ByVal nSource As Bitmap, ByVal nWrapMode As WrapMode)
+      Me.New(nSource, nWrapMode, True)
+    End Sub
+
+    Public Sub New(ByVal nSource As Bitmap, ByVal nWrapMode As WrapMode, ByVal for_reading_only As Boolean)
+
+      m_wrap = nWrapMode
+
+      If nSource Is Nothing Then
+        Throw New Exception("MemoryBitmap cannot be constuction from Null instance")
+      End If
+
+      ' Every accessor assumes 4 bytes per pixel stored in memory as B, G, R, A, which this format
+      ' guarantees.
+      If nSource.PixelFormat <> PixelFormat.Format32bppArgb Then
+        Throw New Exception("MemoryBitmap does not support this pixel format")
+      End If
+
+      m_source = nSource
+      m_W = m_source.Width
+      m_H = m_source.Height
+
+      Dim rec As New Rectangle(0, 0, m_W, m_H)
+      ' Writes through the locked buffer, including Blur, reach the bitmap only when it is locked
+      ' ReadWrite.
+      If for_reading_only Then
+        m_data = m_source.LockBits(rec, ImageLockMode.ReadOnly, nSource.PixelFormat)
+      Else
+        m_data = m_source.LockBits(rec, ImageLockMode.ReadWrite, nSource.PixelFormat)
+      End If
+
+    End Sub
+
+#End Region
+
+#Region " Memory Handling "
+
+    ''' <summary>
+    ''' Unlocking copies any ReadWrite changes back into the bitmap. A second call does nothing.
+    ''' </summary>
+    Public Sub ReleaseMemory()
+      If (m_data IsNot Nothing) Then
+        m_source.UnlockBits(m_data)
+        m_data = Nothing
+      End If
+    End Sub
+
+#End Region
+
+#Region " Pixel Access "
+
+#Region " RGB Access "
+
+    ''' <summary>
+    ''' Offsets are not range-checked, so x must be in 0..W-1 and y in 0..H-1. Rows use Stride
+    ''' because it may include padding. Example: with stride 400, pixel (2, 3) starts at byte 1208
+    ''' and its alpha is byte 1211.
+    ''' </summary>
+    Default Public ReadOnly Property A(ByVal x As Integer, ByVal y As Integer) As Byte
+      Get
+        Return Marshal.ReadByte(m_data.Scan0, m_data.Stride * y + 4 * x + 3)
+      End Get
+    End Property
+
+    Public ReadOnly Property R(ByVal x As Integer, ByVal y As Integer) As Byte
+      Get
+        Return Marshal.ReadByte(m_data.Scan0, m_data.Stride * y + 4 * x + 2)
+      End Get
+    End Property
+
+    Public ReadOnly Property G(ByVal x As Integer, ByVal y As Integer) As Byte
+      Get
+        Return Marshal.ReadByte(m_data.Scan0, m_data.Stride * y + 4 * x + 1)
+      End Get
+    End Property
+
+    Public ReadOnly Property B(ByVal x As Integer, ByVal y As Integer) As Byte
+      Get
+        Return Marshal.ReadByte(m_data.Scan0, m_data.Stride * y + 4 * x + 0)
+      End Get
+    End Property
+
+    Public ReadOnly Property Colour(ByVal x As Integer, ByVal y As Integer) As System.Drawing.Color
+      Get
+        Return Color.FromArgb(A(x, y), R(x, y), G(x, y), B(x, y))
+      End Get
+    End Property
+
+#End Region
+
+#Region " Positional Adjustments "
+
+    ''' <summary>
+    ''' In Clamp mode a column outside the image returns -1, and callers treat a negative value as
+    ''' no pixel.
+    ''' </summary>
+    Protected Function RemapX(ByVal x As Int32) As Int32
+
+      Select Case m_wrap
+        Case WrapMode.Clamp
+          If x < 0 OrElse x >= m_W Then Return -1
+          Return x
+
+        Case WrapMode.Tile
+          Return EH_MathUtil.WrapInteger(x, m_W)
+
+        Case WrapMode.TileFlipXY
+          ' Mirroring example: with width 4, a wrapped value of 5 becomes 8 - 1 - 5 = 2, so
+          ' columns repeat as 0 1 2 3 3 2 1 0.
+          x = EH_MathUtil.WrapInteger(x, 2 * m_W)
+          If x >= m_W Then
+            'Use mirroring instead of duplicating
+            x = 2 * m_W - 1 - x
+          End If
+          Return x
+      End Select
+
+    End Function
+
+    Protected Function RemapY(ByVal y As Int32) As Int32
+
+      Select Case m_wrap
+        Case WrapMode.Clamp
+          If y < 0 OrElse y >= m_H Then Return -1
+          Return y
+
+        Case WrapMode.Tile
+          Return EH_MathUtil.WrapInteger(y, m_H)
+
+        Case WrapMode.TileFlipXY
+          y = EH_MathUtil.WrapInteger(y, 2 * m_H)
+          If y >= m_H Then
+            'Use mirroring instead of duplicating
+            y = 2 * m_H - 1 - y
+          End If
+          Return y
+      End Select
+
+    End Function
+
+#End Region
+
+#Region " Sampling "
+
+    ''' <summary>
+    ''' Floor rather than truncation keeps negative coordinates correct. For example, x = -0.25
+    ''' gives _x = -1, x0 = -1, x1 = 0 and a weight of xt = 0.75 on x1.
+    ''' </summary>
+    Protected Function InterpolateSample(ByVal x As Double, ByVal y As Double, ByRef x0 As Int32, ByRef x1 As Int32, ByRef xt As Double, ByRef y0 As Int32, ByRef y1 As Int32, ByRef yt As Double) As Boolean
+
+      Dim _x = Convert.ToInt32(Math.Floor(x))
+      x0 = RemapX(_x + 0)
+      x1 = RemapX(_x + 1)
+      xt = x - _x
+
+      Dim _y = Convert.ToInt32(Math.Floor(y))
+      y0 = RemapY(_y + 0)
+      y1 = RemapY(_y + 1)
+      yt = y - _y
+
+      Return True
+
+    End Function
+
+    Public Function Sample(ByVal x As Int32, ByVal y As Int32, ByRef col As Color) As Boolean
+
+      x = RemapX(x)
+      y = RemapY(y)
+
+      ' Out of range happens only in Clamp mode; col is then left unchanged.
+      If x < 0 OrElse y < 0 Then Return False
+
+      col = Colour(x, y)
+      Return True
+
+    End Function
+
+    Public Function Sample(ByVal x As Double, ByVal y As Double, ByRef col As Color) As Boolean
+
+      Dim x0 As Integer
+      Dim x1 As Integer
+      Dim xt As Double
+      Dim y0 As Integer
+      Dim y1 As Integer
+      Dim yt As Double
+      If Not InterpolateSample(x, y, x0, x1, xt, y0, y1, yt) Then Return False
+
+      ' A neighbour outside a clamped image is replaced by its in-range partner, so edges extend
+      ' rather than fade. Only when both neighbours are outside is the result Transparent.
+      If x0 < 0 Then
+        If x1 < 0 Then
+          col = Color.Transparent
+          Return True
+        End If
+        'Degenerate in X direction
+        x0 = x1
+      ElseIf x1 < 0 Then
+        'Degenerate in other X direction
+        x1 = x0
+      End If
+      If y0 < 0 Then
+        If y1 < 0 Then
+          col = Color.Transparent
+          Return True
+        End If
+        'Degenerate in Y direction
+        y0 = y1
+      ElseIf y1 < 0 Then
+        'Degenerate in other Y direction
+        y1 = y0
+      End If
+
+      Dim c00 = Colour(x0, y0)
+      Dim c10 = Colour(x1, y0)
+      Dim c01 = Colour(x0, y1)
+      Dim c11 = Colour(x1, y1)
+
+      ' Blends along x on both rows, then between the two rows along y.
+      Dim c0 = Blend(c00, c10, xt)
+      Dim c1 = Blend(c01, c11, xt)
+      col = Blend(c0, c1, yt)
+      Return True
+
+    End Function
+
+#End Region
+
+#Region " Linear Interpolation "
+
+    Private Function Blend(ByVal b0 As Int32, ByVal b1 As Int32, ByVal t As Double) As Byte
+      ' Convert.ToInt32 rounds halves to even: blending 0 to 255 at t = 0.5 gives 127.5, which
+      ' becomes 128. The clamp covers t outside 0..1.
+      Dim result = Convert.ToInt32(b0 + t * (b1 - b0))
+      If result < 0 Then
+        result = 0
+      ElseIf result > 255 Then
+        result = 255
+      End If
+      Return Convert.ToByte(result)
+    End Function
+
+    Private Function Blend(ByVal c0 As Color, ByVal c1 As Color, ByVal t As Double) As Color
+
+      Dim alpha = Blend(c0.A, c1.A, t)
+      Dim red = Blend(c0.R, c1.R, t)
+      Dim green = Blend(c0.G, c1.G, t)
+      Dim blue = Blend(c0.B, c1.B, t)
+
+      Return Color.FromArgb(alpha, red, green, blue)
+    End Function
+
+#End Region
+
+#End Region
+
+#Region " Filtering "
+
+    ''' <summary>
+    ''' Each round applies a three-pixel box average horizontally, then vertically. Zero or negative
+    ''' amounts leave the bitmap unchanged. Writing needs a ReadWrite lock.
+    ''' </summary>
+    Public Sub Blur(ByVal amount As Int32)
+
+      For i As Integer = 1 To amount
+        Blur_Horizontal()
+        Blur_Vertical()
+      Next
+
+    End Sub
+
+    Private Sub Blur_Horizontal()
+
+      Dim rb As Double = 1.0 / 3.0
+      Dim h, alpha, red, green, blue As Int32
+
+      For y = 0 To m_H - 1
+        h = m_data.Stride * y
+        ' The first and last columns are never written, and the vertical pass likewise skips the
+        ' first and last rows.
+        For x = 1 To m_W - 2
+
+          alpha = Marshal.ReadByte(m_data.Scan0, h + (4 * x + 3)) 'A
+          red = Marshal.ReadByte(m_data.Scan0, h + (4 * x + 2)) 'R
+          green = Marshal.ReadByte(m_data.Scan0, h + (4 * x + 1)) 'G
+          blue = Marshal.ReadByte(m_data.Scan0, h + (4 * x + 0)) 'B
+
+          alpha += Marshal.ReadByte(m_data.Scan0, h + (4 * (x - 1) + 3)) 'A
+          red += Marshal.ReadByte(m_data.Scan0, h + (4 * (x - 1) + 2)) 'R
+          green += Marshal.ReadByte(m_data.Scan0, h + (4 * (x - 1) + 1)) 'G
+          blue += Marshal.ReadByte(m_data.Scan0, h + (4 * (x - 1) + 0)) 'B
+
+          alpha += Marshal.ReadByte(m_data.Scan0, h + (4 * (x + 1) + 3)) 'A
+          red += Marshal.ReadByte(m_data.Scan0, h + (4 * (x + 1) + 2)) 'R
+          green += Marshal.ReadByte(m_data.Scan0, h + (4 * (x + 1) + 1)) 'G
+          blue += Marshal.ReadByte(m_data.Scan0, h + (4 * (x + 1) + 0)) 'B
+
+          ' Three bytes sum to at most 765, so a third never exceeds 255. Convert.ToByte rounds,
+          ' e.g. 764 / 3 = 254.67 becomes 255.
+          Marshal.WriteByte(m_data.Scan0, h + (4 * x + 3), Convert.ToByte(alpha * rb)) 'A
+          Marshal.WriteByte(m_data.Scan0, h + (4 * x + 2), Convert.ToByte(red * rb)) 'R
+          Marshal.WriteByte(m_data.Scan0, h + (4 * x + 1), Convert.ToByte(green * rb)) 'G
+          Marshal.WriteByte(m_data.Scan0, h + (4 * x + 0), Convert.ToByte(blue * rb)) 'B
+
+        Next
+      Next
+
+    End Sub
+
+    Private Sub Blur_Vertical()
+
+      Dim rb As Double = 1.0 / 3.0
+      Dim alpha, red, green, blue As Int32
+
+      For x = 0 To m_W - 1
+        Dim h1 As Int32 = 4 * x
+        For y = 1 To m_H - 2
+
+          Dim hm As Int32 = m_data.Stride * (y - 1) + h1
+          Dim h0 As Int32 = m_data.Stride * (y + 0) + h1
+          Dim hp As Int32 = m_data.Stride * (y + 1) + h1
+
+          alpha = Marshal.ReadByte(m_data.Scan0, h0 + 3) 'A
+          red = Marshal.ReadByte(m_data.Scan0, h0 + 2) 'R
+          green = Marshal.ReadByte(m_data.Scan0, h0 + 1) 'G
+          blue = Marshal.ReadByte(m_data.Scan0, h0 + 0) 'B
+
+          alpha += Marshal.ReadByte(m_data.Scan0, hm + 3) 'A
+          red += Marshal.ReadByte(m_data.Scan0, hm + 2) 'R
+          green += Marshal.ReadByte(m_data.Scan0, hm + 1) 'G
+          blue += Marshal.ReadByte(m_data.Scan0, hm + 0) 'B
+
+          alpha += Marshal.ReadByte(m_data.Scan0, hp + 3) 'A
+          red += Marshal.ReadByte(m_data.Scan0, hp + 2) 'R
+          green += Marshal.ReadByte(m_data.Scan0, hp + 1) 'G
+          blue += Marshal.ReadByte(m_data.Scan0, hp + 0) 'B
+
+          Marshal.WriteByte(m_data.Scan0, h0 + 3, Convert.ToByte(alpha * rb)) 'A
+          Marshal.WriteByte(m_data.Scan0, h0 + 2, Convert.ToByte(red * rb)) 'R
+          Marshal.WriteByte(m_data.Scan0, h0 + 1, Convert.ToByte(green * rb)) 'G
+          Marshal.WriteByte(m_data.Scan0, h0 + 0, Convert.ToByte(blue * rb)) 'B
+
+        Next
+      Next
+
+    End Sub
+
+#End Region
+
+  End Class
+End Namespace

@@ -1,0 +1,613 @@
+Option Explicit On
+Option Strict On
+Option Infer Off
+
+Imports Rhino.Geometry
+Imports Grasshopper.Kernel.Types
+Imports Grasshopper.Kernel.Parameters
+Imports System.Guid
+Imports System.Drawing
+
+Imports Root = GH_IO
+#If NET_FRAMEWORK Then
+Imports System.Data.SqlTypes
+#End If
+
+Namespace Grasshopper.Kernel
+  Partial Public NotInheritable Class GH_Convert
+
+#Region "Writings"
+
+    ''' <summary>
+    ''' Primary tries only direct matches, Secondary only lenient ones, and Both tries Primary first
+    ''' and falls back to Secondary. Any other level fails without touching target. The other
+    ''' single-type dispatchers below follow the same pattern.
+    ''' </summary>
+    Public Shared Function ToGHTextDot(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_TextDot) As Boolean
+      Select Case conversion_level
+        Case GH_Conversion.Primary : Return ToGHTextDot_Primary(data, target)
+        Case GH_Conversion.Secondary : Return ToGHTextDot_Secondary(data, target)
+        Case GH_Conversion.Both
+          If (ToGHTextDot_Primary(data, target)) Then Return True
+          Return ToGHTextDot_Secondary(data, target)
+        Case Else : Return False
+      End Select
+    End Function
+    Public Shared Function ToGHLeader(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Leader) As Boolean
+      Select Case conversion_level
+        Case GH_Conversion.Primary : Return ToGHLeader_Primary(data, target)
+        Case GH_Conversion.Secondary : Return ToGHLeader_Secondary(data, target)
+        Case GH_Conversion.Both
+          If (ToGHLeader_Primary(data, target)) Then Return True
+          Return ToGHLeader_Secondary(data, target)
+        Case Else : Return False
+      End Select
+    End Function
+    Public Shared Function ToGHLinearDimension(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_LinearDimension) As Boolean
+      Select Case conversion_level
+        Case GH_Conversion.Primary : Return ToGHLinearDimension_Primary(data, target)
+        Case GH_Conversion.Secondary : Return ToGHLinearDimension_Secondary(data, target)
+        Case GH_Conversion.Both
+          If (ToGHLinearDimension_Primary(data, target)) Then Return True
+          Return ToGHLinearDimension_Secondary(data, target)
+        Case Else : Return False
+      End Select
+    End Function
+    Public Shared Function ToGHRadialDimension(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_RadialDimension) As Boolean
+      Select Case conversion_level
+        Case GH_Conversion.Primary : Return ToGHRadialDimension_Primary(data, target)
+        Case GH_Conversion.Secondary : Return ToGHRadialDimension_Secondary(data, target)
+        Case GH_Conversion.Both
+          If (ToGHRadialDimension_Primary(data, target)) Then Return True
+          Return ToGHRadialDimension_Secondary(data, target)
+        Case Else : Return False
+      End Select
+    End Function
+    Public Shared Function ToGHAngularDimension(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_AngularDimension) As Boolean
+      Select Case conversion_level
+        Case GH_Conversion.Primary : Return ToGHAngularDimension_Primary(data, target)
+        Case GH_Conversion.Secondary : Return ToGHAngularDimension_Secondary(data, target)
+        Case GH_Conversion.Both
+          If (ToGHAngularDimension_Primary(data, target)) Then Return True
+          Return ToGHAngularDimension_Secondary(data, target)
+        Case Else : Return False
+      End Select
+    End Function
+    Public Shared Function ToGHOrdinateDimension(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_OrdinateDimension) As Boolean
+      Select Case conversion_level
+        Case GH_Conversion.Primary : Return ToGHOrdinateDimension_Primary(data, target)
+        Case GH_Conversion.Secondary : Return ToGHOrdinateDimension_Secondary(data, target)
+        Case GH_Conversion.Both
+          If (ToGHOrdinateDimension_Primary(data, target)) Then Return True
+          Return ToGHOrdinateDimension_Secondary(data, target)
+        Case Else : Return False
+      End Select
+    End Function
+    Public Shared Function ToGHCentermark(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Centermark) As Boolean
+      Select Case conversion_level
+        Case GH_Conversion.Primary : Return ToGHCentermark_Primary(data, target)
+        Case GH_Conversion.Secondary : Return ToGHCentermark_Secondary(data, target)
+        Case GH_Conversion.Both
+          If (ToGHCentermark_Primary(data, target)) Then Return True
+          Return ToGHCentermark_Secondary(data, target)
+        Case Else : Return False
+      End Select
+    End Function
+    ''' <summary>
+    ''' Dimension kinds are tried in a fixed order: linear, radial, angular, ordinate, then
+    ''' centermark. The first kind that accepts data wins, so reordering changes the result for
+    ''' inputs that more than one kind accepts.
+    ''' </summary>
+    Public Shared Function ToGHDimension(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Dimension) As Boolean
+      Select Case conversion_level
+        ' If no kind matches here, the Select ends and control reaches the final Return False.
+        Case GH_Conversion.Primary
+          Dim dim_l As GH_LinearDimension = Nothing
+          If (ToGHLinearDimension_Primary(data, dim_l)) Then
+            target = dim_l
+            Return True
+          End If
+
+          Dim dim_r As GH_RadialDimension = Nothing
+          If (ToGHRadialDimension_Primary(data, dim_r)) Then
+            target = dim_r
+            Return True
+          End If
+
+          Dim dim_a As GH_AngularDimension = Nothing
+          If (ToGHAngularDimension_Primary(data, dim_a)) Then
+            target = dim_a
+            Return True
+          End If
+
+          Dim dim_o As GH_OrdinateDimension = Nothing
+          If (ToGHOrdinateDimension_Primary(data, dim_o)) Then
+            target = dim_o
+            Return True
+          End If
+
+
+          Dim cm As GH_Centermark = Nothing
+          If (ToGHCentermark_Primary(data, cm)) Then
+            target = cm
+            Return True
+          End If
+        Case GH_Conversion.Secondary
+          Dim dim_l As GH_LinearDimension = Nothing
+          If (ToGHLinearDimension_Secondary(data, dim_l)) Then
+            target = dim_l
+            Return True
+          End If
+
+          Dim dim_r As GH_RadialDimension = Nothing
+          If (ToGHRadialDimension_Secondary(data, dim_r)) Then
+            target = dim_r
+            Return True
+          End If
+
+          Dim dim_a As GH_AngularDimension = Nothing
+          If (ToGHAngularDimension_Secondary(data, dim_a)) Then
+            target = dim_a
+            Return True
+          End If
+
+
+          Dim dim_o As GH_OrdinateDimension = Nothing
+          If (ToGHOrdinateDimension_Secondary(data, dim_o)) Then
+            target = dim_o
+            Return True
+          End If
+          Dim ct As GH_Centermark = Nothing
+          If (ToGHCentermark_Secondary(data, ct)) Then
+            target = ct
+            Return True
+          End If
+        ' Unlike the single-type dispatchers, Both tries Secondary before Primary. An input that
+        ' both levels accept therefore takes its value from the lenient path.
+        Case GH_Conversion.Both
+          If (ToGHDimension(data, GH_Conversion.Secondary, target)) Then Return True
+          If (ToGHDimension(data, GH_Conversion.Primary, target)) Then Return True
+      End Select
+      ' This is reached on a level that is not recognised, and whenever no dimension kind matched.
+      Return False
+    End Function
+    ''' <summary>
+    ''' Kinds are tried in the order text entity, leader, then any dimension, and the first one that
+    ''' succeeds is returned. Dimensions inherit the dimension-kind order of ToGHDimension.
+    ''' </summary>
+    Public Shared Function ToGHAnnotationBase(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_AnnotationBase) As Boolean
+      Select Case conversion_level
+        Case GH_Conversion.Primary
+          Dim text_entity As GH_TextEntity = Nothing
+          If (ToGHTextEntity_Primary(data, text_entity)) Then
+            target = text_entity
+            Return True
+          End If
+          Dim leader As GH_Leader = Nothing
+          If (ToGHLeader_Primary(data, leader)) Then
+            target = leader
+            Return True
+          End If
+          Dim dimension As GH_Dimension = Nothing
+          If (ToGHDimension(data, GH_Conversion.Primary, dimension)) Then
+            target = dimension
+            Return True
+          End If
+        Case GH_Conversion.Secondary
+          Dim text_entity As GH_TextEntity = Nothing
+          If (ToGHTextEntity_Secondary(data, text_entity)) Then
+            target = text_entity
+            Return True
+          End If
+          Dim leader As GH_Leader = Nothing
+          If (ToGHLeader_Secondary(data, leader)) Then
+            target = leader
+            Return True
+          End If
+          Dim dimension As GH_Dimension = Nothing
+          If (ToGHDimension(data, GH_Conversion.Secondary, dimension)) Then
+            target = dimension
+            Return True
+          End If
+        ' As in ToGHDimension, Secondary is tried before Primary.
+        Case GH_Conversion.Both
+          If (ToGHAnnotationBase(data, GH_Conversion.Secondary, target)) Then Return True
+          If (ToGHAnnotationBase(data, GH_Conversion.Primary, target)) Then Return True
+      End Select
+      Return False
+    End Function
+    Public Shared Function ToGHInstanceReference(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_InstanceReference) As Boolean
+      Select Case conversion_level
+        Case GH_Conversion.Primary : Return ToGHInstanceReference_Primary(data, target)
+        Case GH_Conversion.Secondary : Return ToGHInstanceReference_Secondary(data, target)
+        Case GH_Conversion.Both
+          If (ToGHInstanceReference_Primary(data, target)) Then Return True
+          Return ToGHInstanceReference_Secondary(data, target)
+        Case Else : Return False
+      End Select
+    End Function
+    Public Shared Function ToGHLight(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Light) As Boolean
+      Select Case conversion_level
+        Case GH_Conversion.Primary : Return ToGHLight_Primary(data, target)
+        Case GH_Conversion.Secondary : Return ToGHLight_Secondary(data, target)
+        Case GH_Conversion.Both
+          If (ToGHLight_Primary(data, target)) Then Return True
+          Return ToGHLight_Secondary(data, target)
+        Case Else : Return False
+      End Select
+    End Function
+    Public Shared Function ToGHClippingPlane(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_ClippingPlane) As Boolean
+      Select Case conversion_level
+        Case GH_Conversion.Primary : Return ToGHClippingPlane_Primary(data, target)
+        Case GH_Conversion.Secondary : Return ToGHClippingPlane_Secondary(data, target)
+        Case GH_Conversion.Both
+          If (ToGHClippingPlane_Primary(data, target)) Then Return True
+          Return ToGHClippingPlane_Secondary(data, target)
+        Case Else : Return False
+      End Select
+    End Function
+
+#End Region
+
+#Region "Primary Conversion"
+
+    ''' <summary>
+    ''' The Primary converters match only on the exact type GUID, so derived or merely compatible
+    ''' types are left to the Secondary converters. On failure, destination is left unchanged.
+    ''' </summary>
+    Public Shared Function ToBoolean_Primary(ByVal data As Object, ByRef destination As Boolean) As Boolean
+      If (data Is Nothing) Then Return False
+      Dim tid As Guid = data.GetType.GUID
+
+      If (tid = GH_TypeLib.id_bool) Then
+        'base type.
+        destination = CType(data, Boolean)
+        Return True
+      End If
+
+      If (tid = GH_TypeLib.id_gh_bool) Then
+        'Grasshopper boolean container.
+        destination = CType(data, GH_Boolean).Value
+        Return True
+      End If
+
+      Return False
+    End Function
+    Public Shared Function ToInt32_Primary(ByVal data As Object, ByRef destination As Int32) As Boolean
+      If (data Is Nothing) Then Return False
+      Dim tid As Guid = data.GetType().GUID
+
+      If (tid = GH_TypeLib.id_int32) Then
+        'Integer.
+        destination = CType(data, Int32)
+        Return True
+      End If
+
+      If (tid = GH_TypeLib.id_gh_int) Then
+        'Grasshopper integer container.
+        Dim c As GH_Integer = CType(data, GH_Integer)
+        destination = c.Value
+        Return True
+      End If
+
+      Return False
+    End Function
+    Public Shared Function ToDouble_Primary(ByVal data As Object, ByRef destination As Double) As Boolean
+      If (data Is Nothing) Then Return False
+      Dim tid As Guid = data.GetType.GUID
+
+      If (tid = GH_TypeLib.id_double) Then
+        'Double.
+        destination = CType(data, Double)
+        Return True
+      End If
+
+      If (tid = GH_TypeLib.id_gh_number) Then
+        'Grasshopper double.
+        destination = CType(data, GH_Number).Value
+        Return True
+      End If
+
+      Return False
+    End Function
+    Public Shared Function ToComplex_Primary(ByVal data As Object, ByRef destination As Complex) As Boolean
+      If (data Is Nothing) Then Return False
+      Dim tid As Guid = data.GetType.GUID
+
+      If (tid = GH_TypeLib.id_gh_complex) Then
+        'Grasshopper Complex.
+        destination = CType(data, Complex)
+        Return True
+      End If
+
+      If (tid = GH_TypeLib.id_gh_complexnumber) Then
+        'Grasshopper complex.
+        destination = CType(data, GH_ComplexNumber).Value
+        Return True
+      End If
+
+      Return False
+    End Function
+    Public Shared Function ToDate_Primary(ByVal data As Object, ByRef destination As Date) As Boolean
+      If (data Is Nothing) Then Return False
+      Dim tid As Guid = data.GetType.GUID
+
+      If (tid = GH_TypeLib.id_time) Then
+        'Basic date.
+        destination = CType(data, Date)
+        Return True
+      End If
+
+      If (tid = GH_TypeLib.id_gh_time) Then
+        'Grasshopper date.
+        destination = CType(data, GH_Time).Value
+        Return True
+      End If
+
+      Return False
+    End Function
+    Public Shared Function ToGUID_Primary(ByVal data As Object, ByRef destination As Guid) As Boolean
+      If (data Is Nothing) Then Return False
+      Dim tid As Guid = data.GetType.GUID
+
+      If (tid = GH_TypeLib.id_guid) Then
+        'Basic GUID.
+        destination = CType(data, Guid)
+        Return True
+      End If
+
+      If (tid = GH_TypeLib.id_gh_guid) Then
+        'Grasshopper GUID.
+        destination = CType(data, GH_Guid).Value
+        Return True
+      End If
+
+      ' Text is accepted here even though this is the Primary path. Guid.TryParse resets
+      ' destination to Guid.Empty when parsing fails, so a failed text parse still overwrites the
+      ' caller's value.
+      If (tid = GH_TypeLib.id_string OrElse tid = GH_TypeLib.id_gh_string) Then
+        If (Guid.TryParse(data.ToString, destination)) Then
+          Return True
+        End If
+      End If
+
+      Return False
+    End Function
+    Public Shared Function ToColor_Primary(ByVal data As Object, ByRef destination As Color) As Boolean
+      If (data Is Nothing) Then Return False
+      Dim tid As Guid = data.GetType.GUID
+
+      If (tid = GH_TypeLib.id_color) Then
+        'System color.
+        destination = CType(data, Color)
+        Return True
+      End If
+
+      If (tid = GH_TypeLib.id_gh_colour) Then
+        'Grasshopper color container.
+        destination = CType(data, GH_Colour).Value
+        Return True
+      End If
+
+      Return False
+    End Function
+    Public Shared Function ToCulture_Primary(ByVal data As Object, ByRef destination As Globalization.CultureInfo) As Boolean
+      If (data Is Nothing) Then Return False
+      Dim tid As Guid = data.GetType.GUID
+
+      ' The type GUIDs here are computed inline rather than taken from GH_TypeLib.
+      If (tid = GetType(Globalization.CultureInfo).GUID) Then
+        'System culture container.
+        destination = CType(data, Globalization.CultureInfo)
+        Return True
+      End If
+
+      If (tid = GetType(GH_Culture).GUID) Then
+        'Grasshopper culture container.
+        destination = CType(data, GH_Culture).Value
+        Return True
+      End If
+
+      Return False
+    End Function
+    Public Shared Function ToString_Primary(ByVal data As Object, ByRef destination As String) As Boolean
+      If (data Is Nothing) Then Return False
+      Dim tid As Guid = data.GetType.GUID
+
+      If (tid = GH_TypeLib.id_string) Then
+        'Basic String.
+        destination = CStr(data)
+        Return True
+      End If
+
+      If (tid = GH_TypeLib.id_gh_string) Then
+        'Grasshopper String.
+        destination = CType(data, GH_String).Value
+        Return True
+      End If
+
+      Return False
+    End Function
+
+#End Region
+
+#Region "Secondary Conversion"
+
+    ''' <summary>
+    ''' Each check below is tried in order, and the first converter that accepts data decides the
+    ''' result. An earlier match is never revisited, even if a later check would also apply.
+    ''' </summary>
+    Public Shared Function ToBoolean_Secondary(ByVal data As Object, ByRef destination As Boolean) As Boolean
+      If (data Is Nothing) Then Return False
+
+      Dim dint As Int32
+      If (ToInt32_Primary(data, dint)) Then
+        ' Any non-zero integer gives True. For example, -3 gives True and 0 gives False.
+        destination = (CType(dint, Boolean)) : Return True
+      End If
+
+      Dim dnum As Double
+      If (ToDouble_Primary(data, dnum)) Then
+        ' Doubles use a tolerance rather than an exact zero test. For example, 0.000000001 gives
+        ' False and 0.001 gives True.
+        destination = (Math.Abs(dnum) > 0.00000001490116119385) : Return True
+      End If
+
+      Dim str As String = Nothing
+      If (ToString_Primary(data, str)) Then
+        Dim sv As Expressions.GH_Variant
+
+        ' Matching ignores case and surrounding whitespace, so " yes " gives True. An empty or
+        ' all-blank string gives False.
+        Select Case str.ToUpperInvariant.Trim()
+          Case "T", "TRUE", "Y", "YES", "1", "ONE" : destination = True : Return True
+          Case "F", "FALSE", "N", "NO", "0", "" : destination = False : Return True
+          Case Else
+            ' The expression path is reached only for text that is not in the keyword lists above.
+            sv = ParseExpression(str, True)
+            If (sv.Type = Expressions.GH_VariantType.bool) Then
+              destination = sv._Bool : Return True
+            ElseIf (sv.Type = Expressions.GH_VariantType.int) Then
+              destination = sv._Int <> 0 : Return True
+            ElseIf (sv.Type = Expressions.GH_VariantType.double) Then
+              ' A double produced by an expression is compared exactly against zero without the
+              ' tolerance used above. So the text "0.000000001" gives True while the Double
+              ' 0.000000001 gives False.
+              destination = Not sv._Double.Equals(0.0) : Return True
+            ElseIf (sv.Type = Expressions.GH_VariantType.string) Then
+              ' A string result from the expression is fed back through the whole Boolean
+              ' conversion. Any other result type falls through to the checks below.
+              Return ToBoolean_Secondary(sv._String, destination)
+            End If
+        End Select
+      End If
+
+      ' A complex number is True when it is not zero.
+      Dim cmp As Complex
+      If (ToComplex_Primary(data, cmp)) Then
+        destination = Not (cmp.IsZero)
+        Return True
+      End If
+
+      ' This covers colours, dates and other types that the integer conversion understands, with
+      ' any non-zero integer meaning True.
+      Dim b32 As Int32
+      If (ToInt32_Secondary(data, b32)) Then
+        destination = CType(b32, Boolean) : Return True
+      End If
+
+      ' This is the last resort. Convert throws before assigning, so a failed attempt leaves
+      ' destination unchanged.
+      If (TypeOf (data) Is IConvertible) Then
+        'Implicit numbers.
+        Try
+          destination = Convert.ToBoolean(data, System.Globalization.CultureInfo.InvariantCulture)
+          Return True
+        Catch ex As Exception
+          'We tried our best...
+        End Try
+      End If
+
+      Return False
+    End Function
+    ''' <summary>
+    ''' Checks are tried in order, and the first converter that accepts data decides the result.
+    ''' </summary>
+    Public Shared Function ToInt32_Secondary(ByVal data As Object, ByRef destination As Int32) As Boolean
+      If (data Is Nothing) Then Return False
+
+      Dim dbln As Double
+      If (ToDouble_Primary(data, dbln)) Then
+        ' NaN and infinity have no integer value.
+        If (Double.IsNaN(dbln) OrElse Double.IsInfinity(dbln)) Then Return False
+        ' The upper bound is exclusive, so exactly 2147483647.0 is rejected. Values below
+        ' Int32.MinValue are rejected as well.
+        If (dbln >= Int32.MaxValue) Then Return False
+        If (dbln < Int32.MinValue) Then Return False
+
+        ' Midpoints round away from zero: 2.5 gives 3 and -2.5 gives -3. The range checks above
+        ' keep Convert.ToInt32 from overflowing.
+        dbln = Math.Round(dbln, MidpointRounding.AwayFromZero)
+        destination = Convert.ToInt32(dbln)
+        Return True
+      End If
+
+      Dim bol As Boolean
+      If (ToBoolean_Primary(data, bol)) Then
+        ' True maps to 1 and False maps to 0.
+        destination = CInt(CType(IIf(bol, 1, 0), Int32))
+        Return True
+      End If
+
+      Dim str As String = Nothing
+      If (ToString_Primary(data, str)) Then
+        Dim v As Grasshopper.Kernel.Expressions.GH_Variant = ParseExpression(str, True)
+        If (v.Type = Expressions.GH_VariantType.int) Then
+          destination = v._Int
+          Return True
+        ElseIf (v.Type = Expressions.GH_VariantType.double) Then
+          ' A double produced by an expression goes back through the numeric path above, so it
+          ' gets the same range checks and rounding.
+          Return ToInt32_Secondary(v._Double, destination)
+        ElseIf (v.Type = Expressions.GH_VariantType.bool) Then
+          If (v._Bool) Then destination = CType(1, Int32) Else destination = 0
+          Return True
+        ElseIf (v.Type = Expressions.GH_VariantType.string) Then
+          ' A string result from the expression is converted again from the start.
+          Return ToInt32_Secondary(v._String, destination)
+        End If
+      End If
+
+      Dim col As Color
+      If (ToColor_Primary(data, col)) Then
+        ' The colour is packed as ARGB with alpha in the top byte, so fully opaque colours come
+        ' out negative. Opaque white, for example, gives -1.
+        destination = col.ToArgb
+        Return True
+      End If
+
+      Dim cmpx As Complex
+      If (ToComplex_Primary(data, cmpx)) Then
+        ' Only the real part is kept and the imaginary part is discarded. For example, 3.6+2i
+        ' gives 4.
+        Return ToInt32_Secondary(cmpx.Real, destination)
+      End If
+
+      Dim tim As Date
+      If (ToDate_Primary(data, tim)) Then
+        ' The result is the number of 100-nanosecond ticks since 1900-01-01, and it must fit in
+        ' Int32. That limits it to about 214.7 seconds either side of that instant. For example,
+        ' 1900-01-01 00:00:01 gives 10000000.
+        Dim itim As Int64 = tim.Ticks - (New Date(1900, 1, 1).Ticks)
+        If (itim < Int32.MinValue) Then Return False
+        If (itim > Int32.MaxValue) Then Return False
+        destination = Convert.ToInt32(itim)
+        Return True
+      End If
+
+      Dim dbl As Double
+      ' Any double found by the lenient double conversion re-enters this function, so it passes
+      ' through the same range checks and rounding.
+      If (ToDouble_Secondary(data, dbl)) Then
+        Return ToInt32_Secondary(dbl, destination)
+      End If
+
+      ' This is the last resort, using the invariant culture. Convert throws before assigning, so
+      ' a failed attempt leaves destination unchanged.
+      If (TypeOf (data) Is IConvertible) Then
+        'Implicit numbers.
+        Try
+          destination = Convert.ToInt32(data, System.Globalization.CultureInfo.InvariantCulture)
+          Return True
+        Catch ex As Exception
+          'We tried our best...
+        End Try
+      End If
+
+      Return False
+    End Function
+
+#End Region
+
+  End Class
+End Namespace

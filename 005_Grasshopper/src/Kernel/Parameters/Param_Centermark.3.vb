@@ -1,0 +1,178 @@
+Imports Grasshopper.GUI
+Imports Grasshopper.GUI.Base
+Imports Grasshopper.GUI.Canvas
+Imports Grasshopper.GUI.HTML
+Imports Grasshopper.Kernel
+Imports Grasshopper.Kernel.Data
+Imports Grasshopper.Kernel.Types
+
+Imports Rhino.Geometry
+Imports Rhino.DocObjects
+
+
+Namespace Grasshopper.Kernel.Parameters
+    ''' <summary>
+    ''' Parameter that holds centermarks in a data tree. Users can pick them from the model, preview
+    ''' them as wires and bake them back.
+    ''' </summary>
+    Public Class Param_Centermark
+        Inherits GH_PersistentGeometryParam(Of GH_Centermark)
+        Implements IGH_PreviewObject, IGH_BakeAwareObject
+
+
+        ''' <summary>
+        ''' Initializes a new instance of the Param_Centermark class.
+        ''' </summary>
+        Public Sub New()
+            ' Name and nickname are the same. The last two arguments place the parameter in the
+            ' Params tab, Geometry group.
+            MyBase.New(New GH_InstanceDescription("Centermark", "Centermark", "Contains a collection of centermarks", "Params", "Geometry"))
+        End Sub
+
+        Protected Overrides Function InstantiateT() As GH_Centermark
+            Return New GH_Centermark()
+        End Function
+
+#Region "preview"
+        ''' <summary>
+        ''' Preview starts visible, and only the Hidden property changes this flag.
+        ''' </summary>
+        Private _hidden As Boolean = False
+
+        Public Overrides ReadOnly Property ComponentGuid() As System.Guid
+            Get
+                ' This id identifies the parameter type in saved definitions. Changing it stops
+                ' existing files from resolving to this class.
+                Return New Guid("{71dfdc22-9723-4c6a-a541-a7b25c66b1a2}")
+            End Get
+        End Property
+#End Region
+
+        Protected Overrides Function Prompt_Plural(ByRef values As System.Collections.Generic.List(Of GH_Centermark)) As GH_GetterResult
+            values = Getters.GH_CentermarkGetter.GetCentermarks()
+            ' A null or empty pick counts as a cancel, so picking zero centermarks never reports
+            ' success.
+            Return If(values Is Nothing OrElse values.Count = 0, GH_GetterResult.cancel, GH_GetterResult.success)
+        End Function
+
+        Protected Overrides Function Prompt_Singular(ByRef value As GH_Centermark) As GH_GetterResult
+            value = Getters.GH_CentermarkGetter.GetCentermark()
+            ' A null result from the getter means the pick was aborted.
+            Return If(value Is Nothing, GH_GetterResult.cancel, GH_GetterResult.success)
+        End Function
+
+        ''' <summary>
+        ''' This override is left empty, so no collection-management entries are added to this
+        ''' parameter's menu.
+        ''' </summary>
+        Protected Overrides Sub Menu_AppendManageCollection(ByVal menu As ToolStripDropDown)
+        End Sub
+
+        Protected Overrides Function PreferredCast(ByVal data As Object) As GH_Centermark
+            If TypeOf data Is GH_Centermark Then
+                Return New GH_Centermark(CType(data, Rhino.Geometry.Centermark))
+            End If
+
+            Return Nothing
+        End Function
+
+        Public Overrides ReadOnly Property Exposure() As GH_Exposure
+            Get
+                ' The tier flag chooses the toolbar row, and dropdown keeps the icon in the
+                ' panel's dropdown.
+                Return GH_Exposure.quarternary Or GH_Exposure.dropdown
+            End Get
+        End Property
+
+        Protected Overrides ReadOnly Property Icon() As Bitmap
+            Get
+                Return My.Resources.Res_ObjectIcons.Param_Centermark_24x24
+            End Get
+        End Property
+
+
+        Protected Friend Overrides Function HtmlHelp_Source() As String
+            Dim html As New GH_HtmlFormatter(Me)
+            html.Title = "Centermark parameter"
+            html.Description = "Represents a collection of centermarks."
+            html.ContactURI = "https://forum.example/"
+            Return html.HtmlFormat
+        End Function
+
+        Public Overloads Overrides Function Read(reader As GH_IO.Serialization.GH_IReader) As Boolean
+            Return MyBase.Read(reader)
+        End Function
+
+        Public Property Hidden() As Boolean Implements IGH_PreviewObject.Hidden
+            Get
+                Return _hidden
+            End Get
+            Set(Value As Boolean)
+                _hidden = Value
+            End Set
+        End Property
+
+        Public ReadOnly Property IsPreviewCapable() As Boolean Implements IGH_PreviewObject.IsPreviewCapable
+            Get
+                Return True
+            End Get
+        End Property
+
+        Public ReadOnly Property ClippingBox() As BoundingBox Implements IGH_PreviewObject.ClippingBox
+            Get
+                ' The box is computed from the stored data, so previews are not clipped away.
+                Return Preview_ComputeClippingBox()
+            End Get
+        End Property
+
+        Public Sub DrawViewportMeshes(args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportMeshes
+        End Sub
+
+        Public Sub DrawViewportWires(args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportWires
+            ' Only Wireframe and Shaded modes draw; any other preview mode draws nothing. Meshes
+            ' are never drawn for this type.
+            Select Case args.Document.PreviewMode
+                Case GH_PreviewMode.Wireframe, GH_PreviewMode.Shaded
+                    Preview_DrawWires(args)
+            End Select
+        End Sub
+
+        Public ReadOnly Property IsBakeCapable() As Boolean Implements IGH_BakeAwareObject.IsBakeCapable
+            Get
+                ' Bake is offered only when the stored tree holds data.
+                Return Not m_data.IsEmpty
+            End Get
+        End Property
+
+        Public Sub BakeGeometry(doc As Rhino.RhinoDoc, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
+            ' Passing Nothing as the attributes leaves the choice of attributes to each item's
+            ' bake.
+            BakeGeometry(doc, Nothing, obj_ids)
+        End Sub
+
+        Public Sub BakeGeometry(doc As Rhino.RhinoDoc, att As Rhino.DocObjects.ObjectAttributes, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
+            If m_data Is Nothing Then Return
+
+            Dim count As Integer = 0
+            ' Mode 1: There's no need to flatten the tree.
+            For Each o As Object In m_data
+                ' Iterating m_data visits every item of every branch. Null slots are skipped, so
+                ' they produce no bake.
+                If o Is Nothing Then Continue For
+
+                Dim nativeObject As GH_Centermark = CType(o, GH_Centermark)
+                Dim id As Guid = Guid.Empty
+
+                If nativeObject IsNot Nothing Then
+                    ' The id starts as Guid.Empty and receives the new object's id through the
+                    ' ByRef argument.
+                    nativeObject.BakeGeometry(doc, att, id)
+                    obj_ids.Add(id)
+                    count = count + 1
+                End If
+            Next
+        End Sub
+
+    End Class
+
+End Namespace

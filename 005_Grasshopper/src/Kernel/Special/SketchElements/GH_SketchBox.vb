@@ -1,0 +1,9 @@
+Namespace Grasshopper.Kernel.Special.SketchElements
+  ''' <summary>
+  ''' Declares no members or base type in this file.
+  ''' </summary>
+  Public Class GH_SketchBox
+
+  End Class
+
+End Namespace

@@ -1,0 +1,143 @@
+Imports Grasshopper.GUI
+Imports Grasshopper.Kernel
+Imports Grasshopper.Kernel.Types
+Imports Grasshopper.Rhinoceros.Drafting
+Imports Grasshopper.Rhinoceros.Annotations
+Imports Rhino.Geometry
+Imports Rhino.DocObjects
+
+Imports System
+Imports System.Drawing
+Imports Rhino
+Imports System.Runtime.InteropServices
+
+Namespace Grasshopper.Rhinoceros.Annotations
+
+  ''' <summary>
+  ''' Represents a single dimension geometry Grasshopper goo from Grasshopper.
+  ''' </summary>
+  Public Class GH_OrdinateDimension
+    Inherits GH_Dimension
+
+#Region "Constructor"
+    ''' <inheritdoc cref="GH_Dimension.New()"/>
+    Public Sub New()
+      MyBase.New()
+    End Sub
+
+    ''' <summary>
+    ''' Create a new duplicate of an existing GH_OrdinateDimension.
+    ''' </summary>
+    ''' <param name="dimension">
+    ''' A dimension to duplicate
+    ''' </param>
+    Public Sub New(ByVal dimension As OrdinateDimension)
+      Me.New
+      ' Stores a duplicate so the caller's dimension and this goo stay independent.
+      Value = dimension.Duplicate()
+    End Sub
+
+    ''' <summary>
+    ''' <inheritdoc/>
+    ''' </summary>
+    ''' <param name="other"></param>
+    Public Sub New(other As GH_OrdinateDimension)
+      ' Copying is left to the base copy constructor.
+      MyBase.New(other)
+    End Sub
+
+    ''' <inheritdoc cref="GH_Dimension.New(Guid)"/>
+    Public Sub New(ref_guid As Guid)
+      MyBase.New(New ObjRef(ref_guid))
+    End Sub
+
+    ''' <inheritdoc cref="GH_Dimension.New(ObjRef)"/>
+    Friend Sub New(objectReference As ObjRef)
+      MyBase.New(objectReference)
+    End Sub
+
+#End Region
+
+#Region "Methods"
+
+    ''' <inheritdoc cref="GH_AnnotationBase.DuplicateAnnotation()"/>
+    ''' <example>
+    ''' See <see cref="GH_AnnotationBase.DuplicateAnnotation()"/> for examples.
+    ''' </example>
+    ''' <remarks>A <see cref="GH_OrdinateDimension"/> is returned.</remarks>
+    Public Overrides Function DuplicateAnnotation() As GH_AnnotationBase
+      ' Returns the typed duplicate through the base signature.
+      Return DuplicateOrdinateDimension()
+    End Function
+
+    ''' <inheritdoc cref="GH_AnnotationBase.DuplicateAnnotation()"/>
+    Public Function DuplicateOrdinateDimension() As GH_OrdinateDimension
+      Return New GH_OrdinateDimension(Me)
+    End Function
+
+#End Region
+
+#Region "Properties"
+
+    ''' <inheritdoc/>
+    Protected Overrides ReadOnly Property ValueType As Type
+      Get
+        Return GetType(OrdinateDimension)
+      End Get
+    End Property
+
+    ''' <inheritdoc cref="GH_Dimension.Value"/>
+    Public Shadows Property Value As OrdinateDimension
+      Get
+        ' The getter converts through GH_Convert.ToOrdinateDimension rather than casting.
+        Return GH_Convert.ToOrdinateDimension(MyBase.Value)
+      End Get
+      Set(value As OrdinateDimension)
+        MyBase.Value = value
+      End Set
+    End Property
+#End Region
+
+#Region "Abstract Members"
+
+    Public Overrides ReadOnly Property TypeDescription As String
+      Get
+        Return "A Rhino Ordinate dimension Grasshopper data type."
+      End Get
+    End Property
+
+    Public Overrides ReadOnly Property TypeName As String
+      Get
+        Return "Ordinate Dimension"
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' Shows the runtime type name of the stored value, or TypeName when there is none.
+    ''' </summary>
+    Public Overrides Function ToString() As String
+      Dim name As String = Me.TypeName
+      If Value IsNot Nothing Then
+        name = Value.GetType.Name
+      End If
+      Return String.Format("Grasshopper {0}", name)
+    End Function
+
+#End Region
+
+#Region "Casting"
+
+    Public Overrides Function CastFrom(source As Object) As Boolean
+      ' Unlike the linear dimension, null is passed on to the base here.
+      Return MyBase.CastFrom(source)
+    End Function
+
+    ''' <inheritdoc cref="GH_Dimension.CastTo(Of T)(ByRef T)"/>
+    Public Overrides Function CastTo(Of T)(<Out> ByRef target As T) As Boolean
+      ' Adds nothing over the GH_Dimension cast, which tries geometry conversion first.
+      Return MyBase.CastTo(target)
+    End Function
+
+#End Region
+  End Class
+End Namespace

@@ -1,0 +1,14 @@
+namespace Rhino.Runtime.Code.Platform
+{
+    /// <summary>
+    /// Platform lifecycle stages.
+    /// </summary>
+    public enum PlatformStatus
+    {
+        Loading,
+        Loaded,
+        Idle,
+        Unloading,
+        Unloaded
+    }
+}

@@ -1,0 +1,6 @@
+namespace Rhino.Runtime.Code.Projects;
+
+/// <summary>
+/// Handlers receive the libraries collection that changed along with details of the change.
+/// </summary>
+public delegate void ProjectLibrariesChangedEventHandler(ProjectLibraries libraries, ProjectLibrariesChangedEventArgs args);
