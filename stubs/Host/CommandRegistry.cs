@@ -1,0 +1,181 @@
+// Stand-in for the CAD host program: its plug-in loader and command table.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+
+namespace Host
+{
+  public class CommandRegistry
+  {
+    readonly Dictionary<string, Rhino.Commands.Command> m_commands =
+      new Dictionary<string, Rhino.Commands.Command>(StringComparer.OrdinalIgnoreCase);
+    readonly Dictionary<string, RMA.Rhino.MRhinoCommand> m_legacy =
+      new Dictionary<string, RMA.Rhino.MRhinoCommand>(StringComparer.OrdinalIgnoreCase);
+
+    public IEnumerable<string> CommandNames { get { return m_commands.Keys.Concat(m_legacy.Keys); } }
+
+    /// <summary>Loads each assembly of the folder that is built against the host API.</summary>
+    public void LoadFolder(string folder, TextWriter log)
+    {
+      var files = Directory.GetFiles(folder, "*.dll").Concat(Directory.GetFiles(folder, "*.rhp"))
+        .Concat(Directory.GetFiles(folder, "*.gha")).OrderBy(f => f, StringComparer.Ordinal);
+      foreach (var file in files)
+      {
+        var name = Path.GetFileNameWithoutExtension(file);
+        if (name == "RhinoCommon" || name == "Rhino_DotNET" || name == "Host") continue;
+        Assembly assembly;
+        try
+        {
+          var refs = AssemblyName.GetAssemblyName(file);
+          assembly = Assembly.LoadFrom(file);
+          if (!assembly.GetReferencedAssemblies().Any(r => r.Name == "RhinoCommon" || r.Name == "Rhino_DotNET"))
+            continue;
+        }
+        catch (Exception) { continue; }
+        LoadAssembly(assembly, log);
+      }
+      log.WriteLine("{0} commands.", m_commands.Count + m_legacy.Count);
+    }
+
+    public void LoadAssembly(Assembly assembly, TextWriter log)
+    {
+      var types = ExportedTypes(assembly);
+      Rhino.PlugIns.PlugIn plugin = null;
+      foreach (var type in types.Where(t => IsCreatable(t, typeof(Rhino.PlugIns.PlugIn))))
+      {
+        try
+        {
+          plugin = (Rhino.PlugIns.PlugIn)Activator.CreateInstance(type);
+          string message = null;
+          var rc = plugin.Load(ref message);
+          log.WriteLine("Plug-in {0} ({1}): {2}", type.FullName, assembly.GetName().Name, rc);
+          if (rc != Rhino.PlugIns.LoadReturnCode.Success)
+          {
+            if (!string.IsNullOrEmpty(message)) log.WriteLine(message);
+            return;
+          }
+        }
+        catch (Exception ex)
+        {
+          log.WriteLine("Plug-in {0} failed to load: {1}", type.FullName, Inner(ex).Message);
+          return;
+        }
+      }
+      foreach (var type in types.Where(t => IsCreatable(t, typeof(RMA.Rhino.MRhinoPlugIn))))
+      {
+        try
+        {
+          var legacy = (RMA.Rhino.MRhinoPlugIn)Activator.CreateInstance(type);
+          int rc = legacy.OnLoadPlugIn();
+          log.WriteLine("Plug-in {0} ({1}): {2}", type.FullName, assembly.GetName().Name, rc == 1 ? "Success" : "Failed");
+          if (rc != 1) return;
+        }
+        catch (Exception ex)
+        {
+          log.WriteLine("Plug-in {0} failed to load: {1}", type.FullName, Inner(ex).Message);
+          return;
+        }
+      }
+      foreach (var type in types.Where(t => IsCreatable(t, typeof(Rhino.Commands.Command))))
+      {
+        try
+        {
+          var command = (Rhino.Commands.Command)Activator.CreateInstance(type);
+          command.PlugIn = plugin;
+          if (!m_commands.ContainsKey(command.EnglishName) && !m_legacy.ContainsKey(command.EnglishName))
+            m_commands.Add(command.EnglishName, command);
+          else
+            log.WriteLine("Command {0} ({1}) is registered already.", command.EnglishName, type.FullName);
+        }
+        catch (Exception ex)
+        {
+          log.WriteLine("Command {0} failed to load: {1}", type.FullName, Inner(ex).Message);
+        }
+      }
+      foreach (var type in types.Where(t => IsCreatable(t, typeof(RMA.Rhino.MRhinoCommand))))
+      {
+        try
+        {
+          var command = (RMA.Rhino.MRhinoCommand)Activator.CreateInstance(type);
+          var name = command.EnglishCommandName();
+          if (!m_commands.ContainsKey(name) && !m_legacy.ContainsKey(name))
+            m_legacy.Add(name, command);
+          else
+            log.WriteLine("Command {0} ({1}) is registered already.", name, type.FullName);
+        }
+        catch (Exception ex)
+        {
+          log.WriteLine("Command {0} failed to load: {1}", type.FullName, Inner(ex).Message);
+        }
+      }
+    }
+
+    /// <summary>Runs one typed line; false when the host is to end.</summary>
+    public bool RunLine(string line)
+    {
+      var items = Rhino.RhinoApp.SplitItems(line);
+      if (items.Count == 0) return true;
+      var name = items[0];
+      Rhino.RhinoApp.ClearItems();
+      Rhino.RhinoApp.QueueItems(items.Skip(1));
+      if (string.Equals(name, "Exit", StringComparison.OrdinalIgnoreCase)) return false;
+      RunCommand(name);
+      return true;
+    }
+
+    public string RunCommand(string typedName)
+    {
+      var name = typedName.TrimStart('_');
+      bool scripted = name.StartsWith("-");
+      name = name.TrimStart('-', '_');
+      Rhino.Commands.Command command;
+      RMA.Rhino.MRhinoCommand legacy;
+      string result;
+      try
+      {
+        if (m_commands.TryGetValue(name, out command))
+          result = command.Run(Rhino.RhinoDoc.ActiveDoc, scripted ? Rhino.Commands.RunMode.Scripted : Rhino.Commands.RunMode.Interactive).ToString();
+        else if (m_legacy.TryGetValue(name, out legacy))
+        {
+          var context = new RMA.Rhino.IRhinoCommandContext
+          {
+            m_style = scripted ? RMA.Rhino.IRhinoCommandContext.COMMAND_STYLE.script : RMA.Rhino.IRhinoCommandContext.COMMAND_STYLE.interactive,
+            m_doc = new RMA.Rhino.MRhinoDoc(Rhino.RhinoDoc.ActiveDoc)
+          };
+          result = legacy.RunCommand(context).ToString();
+        }
+        else
+        {
+          Rhino.RhinoApp.WriteLine("Unknown command: {0}", typedName);
+          return "UnknownCommand";
+        }
+      }
+      catch (Exception ex)
+      {
+        Rhino.RhinoApp.WriteLine("Command {0} failed: {1}", name, Inner(ex));
+        result = "Failure";
+      }
+      Rhino.RhinoApp.WriteLine("Command {0}: {1}", name, result);
+      return result;
+    }
+
+    static Exception Inner(Exception ex)
+    {
+      while (ex is TargetInvocationException && ex.InnerException != null) ex = ex.InnerException;
+      return ex;
+    }
+
+    static bool IsCreatable(Type type, Type baseType)
+    {
+      return type.IsClass && !type.IsAbstract && baseType.IsAssignableFrom(type) && type.GetConstructor(Type.EmptyTypes) != null;
+    }
+
+    static Type[] ExportedTypes(Assembly assembly)
+    {
+      try { return assembly.GetTypes(); }
+      catch (ReflectionTypeLoadException ex) { return ex.Types.Where(t => t != null).ToArray(); }
+    }
+  }
+}

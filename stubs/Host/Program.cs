@@ -1,0 +1,76 @@
+// Stand-in for the CAD host program: it loads every plug-in assembly in its folder, creates the
+// plug-in classes, registers their commands, and runs each command name typed on standard input
+// or given as arguments ('-Name' runs the scripted form), with a Windows Forms message loop for
+// the windows the commands open. 'Exit' ends it.
+using System;
+using System.Collections.Concurrent;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Windows.Forms;
+
+namespace Host
+{
+  public static class Program
+  {
+    static readonly BlockingCollection<string> s_lines = new BlockingCollection<string>();
+    static bool s_running;
+
+    [STAThread]
+    public static int Main(string[] args)
+    {
+      var folder = Path.GetDirectoryName(typeof(Program).Assembly.Location);
+      var registry = new CommandRegistry();
+      registry.LoadFolder(folder, Console.Out);
+
+      foreach (var arg in args) s_lines.Add(arg);
+      var reader = new System.Threading.Thread(() =>
+      {
+        string line;
+        while ((line = Console.ReadLine()) != null) s_lines.Add(line);
+        s_lines.CompleteAdding();
+      });
+      reader.IsBackground = true;
+      reader.Start();
+      Rhino.RhinoApp.LineSource = TakeLine;
+
+      bool windows = !string.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY"));
+      if (!windows)
+      {
+        string line;
+        while ((line = TakeLine()) != null)
+          if (!registry.RunLine(line)) break;
+        return 0;
+      }
+
+      var timer = new Timer { Interval = 20 };
+      timer.Tick += (s, e) =>
+      {
+        if (s_running) return;
+        s_running = true;
+        try
+        {
+          string line;
+          if (s_lines.TryTake(out line))
+          {
+            if (!registry.RunLine(line)) { timer.Stop(); Application.Exit(); }
+          }
+          else if (s_lines.IsCompleted) { timer.Stop(); Application.Exit(); }
+        }
+        finally { s_running = false; }
+      };
+      timer.Start();
+      Application.Run();
+      return 0;
+    }
+
+    static string TakeLine()
+    {
+      string line;
+      try { line = s_lines.Take(); }
+      catch (InvalidOperationException) { return null; }
+      return line;
+    }
+  }
+}

@@ -1,0 +1,2 @@
+// Stand-in for the CAD host's older API: assembly attributes.
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Host")]

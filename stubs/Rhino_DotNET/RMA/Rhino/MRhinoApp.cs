@@ -1,0 +1,12 @@
+// Stand-in for the older host API's application object: the command line is the console.
+namespace RMA.Rhino
+{
+  public class MRhinoApp
+  {
+    internal static readonly MRhinoApp Instance = new MRhinoApp();
+
+    public void Print(string message) { global::Rhino.RhinoApp.Write(message); }
+    public int SdkServiceRelease() { return 0; }
+    public MRhinoDoc ActiveDoc() { return new MRhinoDoc(global::Rhino.RhinoDoc.ActiveDoc); }
+  }
+}

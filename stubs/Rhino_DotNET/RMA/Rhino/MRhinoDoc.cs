@@ -1,0 +1,13 @@
+// Stand-in for the older host API's document: a view on the host document.
+namespace RMA.Rhino
+{
+  public class MRhinoDoc
+  {
+    public MRhinoDoc(global::Rhino.RhinoDoc doc) { Document = doc; }
+
+    public global::Rhino.RhinoDoc Document { get; }
+
+    /// <summary>Redraws the document's views; nothing is drawn here.</summary>
+    public void Regen() { }
+  }
+}
