@@ -164,7 +164,7 @@ namespace Rhino.Runtime.Code
       else if (StageStorage != null
             && other.StageStorage != null) return 
           StageStorage.Equals(other.StageStorage, StorageComparison.UriAndContents);
-      return EqualsText(other);
+      return this.EqualsText(other);
     }
     public virtual bool Equals(ICode other)
     {
@@ -173,8 +173,8 @@ namespace Rhino.Runtime.Code
       // A non-short-circuit &, so all three comparisons run even after one fails.
       return
         Language.Id.Matches(other.LanguageSpec)
-      & EqualsText(other)
-      & EqualsUri (other);
+      & this.EqualsText(other)
+      & this.EqualsUri (other);
     }
     public override bool Equals(object obj)
     {

@@ -1,3 +1,5 @@
+using Rhino.Runtime.Code.Storage;
+
 namespace Rhino.Runtime.Code;
 
 /// <summary>

@@ -111,7 +111,7 @@ namespace Rhino.Runtime.Code
   /// referred to as paths, or paragraphs, but the component design uses shelves to be
   /// like a library user searching for a book.
   /// </summary>
-  public interface ILibraryShelf<TPath, TCode>
+  public interface ILibraryShelf<out TPath, out TCode>
        : ILibraryShelf,
          ISerializable, IEquatable<ILibraryShelf>
     where TPath : class, ILibraryPath where TCode : class, ICode

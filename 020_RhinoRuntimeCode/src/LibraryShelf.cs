@@ -12,7 +12,7 @@ namespace Rhino.Runtime.Code
     /// <typeparam name="TPath">The type of the path.</typeparam>
     /// <typeparam name="TCode">The type of the code.</typeparam>
     public class LibraryShelf<TPath, TCode>
-        : ILibraryShelf<TPath, TCode>
+        : ILibraryShelf<TPath, TCode>, IEnumerable<TCode>
         where TPath : class, ILibraryPath
         where TCode : class, ICode
 

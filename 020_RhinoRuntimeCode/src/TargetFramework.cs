@@ -68,6 +68,11 @@ namespace Rhino.Runtime.Code
             NETFramework,
             [EnumValueName("netstandard")]
             NETStandard,
+            /// <summary>
+            /// Stands for every framework, as in references that apply to all targets.
+            /// </summary>
+            [EnumValueName("any")]
+            Any,
         }
 
         public static TargetFramework LatestNETFramework { get; } = NETFramework(4, 8);

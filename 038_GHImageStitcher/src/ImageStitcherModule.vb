@@ -200,7 +200,9 @@ Module ImageStitcherModule
 
             Dim img As Bitmap = New Bitmap(f)
             ' Each tile is drawn at exactly tileWidth × tileHeight, so a tile of another size is
-            ' scaled. NearestNeighbor keeps the pixels unsmoothed.
+            ' scaled. NearestNeighbor keeps the pixels unsmoothed. The clip keeps SourceCopy to the
+            ' tile's own cell (some GDI+ implementations copy the source over the whole surface).
+            g.SetClip(New Rectangle(pX, pY, tileWidth, tileHeight))
             g.DrawImage(img, pX, pY, tileWidth, tileHeight)
 
             ' Disposing each tile before the next one loads keeps peak memory near the size of the

@@ -16,6 +16,36 @@ namespace Host
 
     public IEnumerable<string> CommandNames { get { return m_commands.Keys.Concat(m_legacy.Keys); } }
 
+    public CommandRegistry()
+    {
+      Rhino.RhinoApp.ScriptRunner = RunScript;
+    }
+
+    /// <summary>Runs a macro from a command (one command line a line), keeping the items still queued for the caller's prompts.</summary>
+    bool RunScript(string script)
+    {
+      var saved = Rhino.RhinoApp.TakeItems();
+      bool ok = true;
+      try
+      {
+        foreach (var line in script.Split('\n'))
+        {
+          var items = Rhino.RhinoApp.SplitItems(line);
+          if (items.Count == 0) continue;
+          Rhino.RhinoApp.ClearItems();
+          Rhino.RhinoApp.QueueItems(items.Skip(1));
+          var result = RunCommand(items[0]);
+          ok &= result == "Success" || result == "Nothing";
+        }
+      }
+      finally
+      {
+        Rhino.RhinoApp.ClearItems();
+        Rhino.RhinoApp.QueueItems(saved);
+      }
+      return ok;
+    }
+
     /// <summary>Loads each assembly of the folder that is built against the host API.</summary>
     public void LoadFolder(string folder, TextWriter log)
     {

@@ -20,6 +20,7 @@ namespace Host
     [STAThread]
     public static int Main(string[] args)
     {
+      Eto.Headless.HeadlessPlatform.Start();
       var folder = Path.GetDirectoryName(typeof(Program).Assembly.Location);
       var registry = new CommandRegistry();
       registry.LoadFolder(folder, Console.Out);

@@ -1,5 +1,6 @@
 using AnnotationsUI;
 using Eto.Forms;
+using Command = Rhino.Commands.Command;
 using Rhino;
 using Rhino.Commands;
 using Rhino.DocObjects;

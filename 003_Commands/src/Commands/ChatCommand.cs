@@ -1,5 +1,6 @@
 using System;
 using Eto.Forms;
+using Command = Rhino.Commands.Command;
 using Rhino;
 using Rhino.Commands;
 using Rhino.UI;

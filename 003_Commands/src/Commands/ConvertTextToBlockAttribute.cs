@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using Eto.Drawing;
 using Eto.Forms;
+using Command = Rhino.Commands.Command;
 using Eto.Serialization.Xaml;
 using Rhino;
 using Rhino.Commands;

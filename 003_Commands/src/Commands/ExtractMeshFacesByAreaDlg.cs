@@ -1,6 +1,7 @@
 using Eto.Drawing;
 using Eto.Forms;
 using Rhino;
+using Rhino.Commands;
 using Rhino.Geometry;
 using Rhino.UI;
 using Rhino.UI.Controls;

@@ -10,6 +10,7 @@ namespace Commands.Commands
   using Eto;
   using Eto.Drawing;
   using Eto.Forms;
+  using Command = Rhino.Commands.Command;
   using Rhino;
   using Rhino.ApplicationSettings;
   using Rhino.Commands;
@@ -21,7 +22,6 @@ namespace Commands.Commands
   using Rhino.UI.Controls;
   using Rhino.UI.Forms;
   using Rhino.UI.Internal.TabPanels;
-  using Rhino.UI.Panels;
   using NamedCallbacks = Rhino.UI.Internal.TabPanels.NamedCallbacks;
   using NewCallbacks = Rhino.UI.Internal.TabPanels.NewCallbacks;
   using WindowLayout = Rhino.UI.Internal.TabPanels.WindowLayout;

@@ -1,4 +1,5 @@
 using Eto.Forms;
+using Command = Rhino.Commands.Command;
 using Rhino;
 using Rhino.Commands;
 using Rhino.Display;

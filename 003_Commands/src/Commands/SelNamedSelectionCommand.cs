@@ -3,6 +3,7 @@ using System.Linq;
 using Commands.UI;
 using Eto.Drawing;
 using Eto.Forms;
+using Command = Rhino.Commands.Command;
 using Rhino;
 using Rhino.Commands;
 using Rhino.DocObjects;

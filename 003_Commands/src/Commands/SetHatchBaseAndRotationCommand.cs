@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using Eto.Forms;
+using Command = Rhino.Commands.Command;
 using Rhino;
 using Rhino.Commands;
 using Rhino.DocObjects;

@@ -6,6 +6,7 @@ using Rhino.Input.Custom;
 using System;
 using Eto.Drawing;
 using Eto.Forms;
+using Command = Rhino.Commands.Command;
 using Rhino.UI.Controls;
 using Rhino.UI;
 using Rhino;

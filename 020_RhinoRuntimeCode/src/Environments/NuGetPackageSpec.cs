@@ -117,7 +117,7 @@ namespace Rhino.Runtime.Code.Environments
 			// the base format.
 			switch (CompareRule)
 			{
-				case VersionCompareRule.Equal:
+				case VersionCompareRule.Exact:
 				case VersionCompareRule.NewerThanOrEqual:
 					{
 						// A spec with no concrete version falls through to the base format.
@@ -138,7 +138,7 @@ namespace Rhino.Runtime.Code.Environments
 		{
 			switch (CompareRule)
 			{
-				case VersionCompareRule.Equal:
+				case VersionCompareRule.Exact:
 				case VersionCompareRule.NewerThanOrEqual:
 					{
 						if (PackageVersionSpec.Any != Version)

@@ -1,7 +1,6 @@
 using Rhino.Runtime.Code.Exceptions;
 using Rhino.Runtime.Code.Extensions;
 using Rhino.Runtime.Code.Serialization;
-using Rhino.Runtime.Code.System;
 
 using System;
 using System.Collections;

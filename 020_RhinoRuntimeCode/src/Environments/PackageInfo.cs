@@ -202,7 +202,7 @@ namespace Rhino.Runtime.Code.Environments
       }
 
       // Architecture is shown only when it is not AnyCpu, for example "pkg==1.0 (X64)".
-      if (Architecture != TargetArchitecture.AnyCpu)
+      if (Architecture != TargetArchitecture.Any)
       {
         sb.Append(" (");
         sb.Append(Architecture);

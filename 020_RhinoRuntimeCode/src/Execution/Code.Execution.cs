@@ -32,7 +32,14 @@ namespace Rhino.Runtime.Code.Execution
   {
     [EnumValueName("run")] Run,
     [EnumValueName("debug")] Debug,
-    [EnumValueName("profile")] Profile
+    [EnumValueName("profile")] Profile,
+
+    // Names older callers use for the same kinds.
+    [EnumValueName("none")] None = -1,
+    NotSet = None,
+    Standard = Run,
+    Release = Run,
+    Compile = Run,
   }
 
   /// <summary>

@@ -94,7 +94,7 @@ namespace Rhino.Runtime.Code.Execution
         public CodeReference(Diagnostic diagnostic)
         {
             if (diagnostic is null) throw new ArgumentNullException(nameof(diagnostic));
-            FileLinePositionSpan span = diagnostic.Location.GetLineSpan();
+            FileLinePositionSpan span = diagnostic.Location.GetMappedLineSpan();
             // When the diagnostic path is not recognised as a uri, a file uri is built by
             // prefixing the raw path.
             Uri = span.Path.ToUri() ?? new Uri(Uri.UriSchemeFile + ":///" + span.Path);

@@ -36,7 +36,7 @@ namespace Rhino.Runtime.Code.Execution
                 throw new ArgumentNullException(nameof(context));
 
             // if no-cache - rebuild
-            if (context.CachePolicy == CachePolicy.NoCache)
+            if (context.CachePolicy == CachePolicy.NeverCache)
                 return false;
 
             // check kind and framework

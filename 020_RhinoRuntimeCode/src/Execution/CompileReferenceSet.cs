@@ -266,7 +266,7 @@ public class CompileReferenceSet
         {
             OnSetChanged();
             Changed?.Invoke(item,
-                new Code.Execution.CompileReferenceSetEventArgs(
+                new CompileReferenceSetEventArgs(
                     CompileReferenceSetEventArgs.Kinds.Removed));
             return true;
         }

@@ -46,7 +46,7 @@ namespace Rhino.Runtime.Code.Execution
             }
             else
             {
-                Name = ctorInfo.GetCtorRepr(declaringType: true);
+                Name = ctorInfo.GetCtorRepr(full: true);
             }
         }
 
@@ -62,7 +62,7 @@ namespace Rhino.Runtime.Code.Execution
             }
             else
             {
-                Name = methodBase.GetMethodRepr(declaringType: true);
+                Name = methodBase.GetMethodRepr(full: true);
             }
         }
 

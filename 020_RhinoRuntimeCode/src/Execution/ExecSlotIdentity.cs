@@ -43,7 +43,7 @@ public class ExecSlotIdentity : IEquatable<ExecSlotIdentity>
         Kind = kind;
         Access = access;
         // The identifier is always the full form, whatever GetTypeRepr is later asked for.
-        TypeIdentifier = ExecValue.GetTypeIdentifier(m_slotType, isFullRepr: true);
+        TypeIdentifier = ExecValue.GetTypeIdentifier(m_slotType, full: true);
         Identifier = id;
     }
 

@@ -101,7 +101,7 @@ namespace Rhino.Runtime.Code.Execution
             if ("net" == spec && Version.TryParse(version, out var netcoreVersion))
             {
               netSpecified = true;
-              netConfig = TargetFramework.NETCore(netcoreVersion.Major);
+              netConfig = TargetFramework.NETCore(netcoreVersion.Major, netcoreVersion.Minor);
               continue;
             }
             // A recognised line with an unsupported spec or version is consumed, but netSpecified

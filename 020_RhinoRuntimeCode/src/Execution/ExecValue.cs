@@ -174,7 +174,7 @@ namespace Rhino.Runtime.Code.Execution
     protected ExecValue
     (ExecExpression expression, string valueTypeRepr, string valueRepr, object value, bool canExpand)
     {
-      Kind = value is null ? ExecValueKind.None : ExecValueKind.Normal;
+      Kind = value is null ? ExecValueKind.None : ExecValueKind.OK;
       Expression = expression;
       // m_valueType must be set before GetFormattedValueString runs, because that method reads it
       // through IsAssignableTo to decide between literal quoting and first-line cutting.
@@ -190,7 +190,7 @@ namespace Rhino.Runtime.Code.Execution
 
     public ExecValue(ExecExpression expression, Type type, object value)
     {
-      Kind = value is null ? ExecValueKind.None : ExecValueKind.Normal;
+      Kind = value is null ? ExecValueKind.None : ExecValueKind.OK;
       Expression = expression;
       // m_valueType keeps a null type as given, so IsExpandable and IsAssignable report false for
       // it; only the identifier text falls back to object.

@@ -5,6 +5,7 @@ using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
 
+using Rhino.Runtime.Code.Storage;
 using Rhino.Runtime.Code.Text;
 
 #pragma warning disable SYSTM0003 // Argument out of range

@@ -43,7 +43,7 @@ namespace Rhino.Runtime.Code.Execution
             return false;
         }
 
-        public static bool TryFindStage(ICompiledLanguageLibrary library, TargetRuntime runtime, BuildContext context, out LibraryAssemblyReference reference)
+        public static bool TryFindStage(ICompiledLanguageLibrary library, TargetRuntime runtime, BuildContext context, out CompileReference reference)
         {
             reference = null;
             if (TryGetStage(library, runtime, context, out var id, out var cachePath))
@@ -52,7 +52,7 @@ namespace Rhino.Runtime.Code.Execution
                 var path = Path.Combine(cachePath, library.Name + ".dll");
                 if (File.Exists(path))
                 {
-                    reference = new LibraryAssemblyReference(library, path);
+                    reference = CompileReference.FromCompiledLanguageLibrary(library, path);
                     return true;
                 }
             }

@@ -341,7 +341,6 @@ namespace Rhino.Runtime.Code.Execution
           // whose converter cannot marshal are marshalled here.
           switch (Direction)
           {
-            case ConvertDirection.None:
             case ConvertDirection.Incoming:
             default:
               foreach (var paramVal in m_values)

@@ -12,7 +12,6 @@ using Rhino.Runtime.Code.Execution.Debugging;
 using Rhino.Runtime.Code.Execution.Hosting;
 using Rhino.Runtime.Code.Execution.Reflection;
 using Rhino.Runtime.Code.Execution.Scripting;
-using Rhino.Runtime.Code.IO;
 using Rhino.Runtime.Code.LineSpecs;
 using Rhino.Runtime.Code.Logging;
 using Rhino.Runtime.Code.Platform;
@@ -23,7 +22,6 @@ using Rhino.Runtime.Code.Serving;
 using Rhino.Runtime.Code.Storage;
 using Rhino.Runtime.Code.Testing;
 using Encoder = Rhino.Runtime.Code.Execution.Encoder;
-using File = Rhino.Runtime.Code.IO.File;
 using RestApi = Rhino.Runtime.Code.Execution.RestApi;
 
 namespace Rhino.Runtime.Code.Languages;

@@ -3,7 +3,6 @@ using System.Globalization;
 using System.Reflection;
 using Rhino.Runtime.Code.Environments;
 using Rhino.Runtime.Code.Execution;
-using Rhino.Runtime.Code.IO;
 using Rhino.Runtime.Code.LineSpecs;
 using Rhino.Runtime.Code.Logging;
 using Rhino.Runtime.Code.Registry;

@@ -163,9 +163,9 @@ namespace Rhino.Runtime.Code.Languages
       base.Read(reader);
       // String == is an ordinal, case-sensitive comparison, so only this exact spelling is
       // renamed; every other family is left as read.
-      if (!(((RegistrySpec) this).Taxon.Family == "gitDotFile"))
+      if (!(base.Taxon.Family == "gitDotFile"))
         return;
-      ((RegistrySpec) this).Taxon = new RegistrySpec.SpecTaxonomy(((RegistrySpec) this).Taxon.Developer, ((RegistrySpec) this).Taxon.Implementation, GitDotFile.Taxon.Family);
+      base.Taxon = new RegistrySpec.SpecTaxonomy(base.Taxon.Developer, base.Taxon.Implementation, GitDotFile.Taxon.Family);
     }
 
     /// <summary>The any-version spec</summary>

@@ -32,7 +32,7 @@ namespace Rhino.Runtime.Code.Languages
 
     #region methods
 
-    public override bool Matches(StorageData data) => Specify(data.GetCharacters(), out _);
+    public override bool Matches(StorageData data) => Specify(StorageCharData.GetCharacters(data), out _);
     
     public bool Specify(ICode code, out LanguageSpec languageSpec) => Specify(code.Text, out languageSpec);
 

@@ -11,5 +11,11 @@ namespace Rhino.Runtime.Code.Languages
     /// Any options for choice if the wait is blocked on a UI element.
     /// </summary>
     public ICollection<string> Options { get; }
+
+    public WaitChoice(LanguageWaitStateLock<int> stateLock, float progress, string message, ICollection<string> options, int defaultResult = 0)
+      : base(stateLock, progress, message, defaultResult)
+    {
+      Options = options;
+    }
   }
 }

@@ -148,6 +148,51 @@ namespace Rhino.Runtime.Code.Platform {
         }
       }
     }
+
+    /// <summary>
+    /// Finds a file the platforms ship (a native library, say) by its name: a platform package
+    /// of that file name, else a file of that name beside a platform's assembly or beside this
+    /// runtime.
+    /// </summary>
+    public bool TryGetFilePath(string key, out string path) {
+      path = null;
+      if (string.IsNullOrEmpty(key))
+        return false;
+
+      var name = System.IO.Path.GetFileName(key);
+      var package = GetPackages().FirstOrDefault(p => string.Equals(System.IO.Path.GetFileName(p.Location), name, StringComparison.OrdinalIgnoreCase));
+      if (package is not null && System.IO.File.Exists(package.Location)) {
+        path = package.Location;
+        return true;
+      }
+
+      var folders = m_registry.Values.Select(p => System.IO.Path.GetDirectoryName(p.GetType().Assembly.Location))
+                              .Append(System.IO.Path.GetDirectoryName(typeof(PlatformRegistry).Assembly.Location))
+                              .Append(AppDomain.CurrentDomain.BaseDirectory)
+                              .Where(f => !string.IsNullOrEmpty(f))
+                              .Distinct();
+      foreach (var folder in folders) {
+        var candidate = System.IO.Path.Combine(folder, key);
+        if (System.IO.File.Exists(candidate)) {
+          path = candidate;
+          return true;
+        }
+      }
+      return false;
+    }
+
+    /// <summary>
+    /// Finds an assembly or native library the platforms ship by its file name.
+    /// </summary>
+    public bool TryGetAssemblyPath(string assemblyName, out string path) {
+      if (TryGetFilePath(assemblyName, out path))
+        return true;
+
+      // A bare name also matches its .dll file.
+      return !string.IsNullOrEmpty(assemblyName)
+          && !assemblyName.EndsWith(".dll", StringComparison.OrdinalIgnoreCase)
+          && TryGetFilePath(assemblyName + ".dll", out path);
+    }
     #endregion
 
     #region Assembly Settings

@@ -219,8 +219,8 @@ namespace Rhino.Runtime.Code.Projects
       if (reader.TryReadBoolean("legacy", out var legacy))
       {
         Exposure = legacy
-       ? ProjectCodeExposure.Legacy
-       : ProjectCodeExposure.Normal;
+       ? ProjectCodeExposure.ExposeLegacy
+       : ProjectCodeExposure.Expose;
         // process old format
         if(reader.TryReadBoolean("canPublish", out var canPublish) && !canPublish)
           Exposure = ProjectCodeExposure.Exclude;
@@ -276,7 +276,7 @@ namespace Rhino.Runtime.Code.Projects
     protected virtual void WriteExposure(IWriter writer, string name)
     {
       // Normal is omitted; on read an absent member leaves Exposure unchanged.
-      if (Exposure != ProjectCodeExposure.Normal)
+      if (Exposure != ProjectCodeExposure.Expose)
         writer.WriteEnum(name, Exposure);
     }
 

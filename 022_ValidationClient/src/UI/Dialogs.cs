@@ -81,7 +81,7 @@ namespace ValidationClient.UI
         // the Rhino command is invoking us to verify the license
         firstStep = new SetZooServer(uiModel);
       }
-      else if ((uiModel.ZooClientParameters.Capabilities & ComponentCapabilities.FloatingLicenseAssignment) == ComponentCapabilities.FloatingLicenseAssignment)
+      else if ((uiModel.ZooClientParameters.Capabilities & Rhino.PlugIns.LicenseCapabilities.FloatingLicenseAssignment) == Rhino.PlugIns.LicenseCapabilities.FloatingLicenseAssignment)
       {
         // Show the float license discovery wizard
         if (uiModel.LicenseDiscoveryStatus != null && (uiModel.LicenseDiscoveryStatus.Data?.UnassignedLicenseFound ?? false))
@@ -315,6 +315,11 @@ namespace ValidationClient.UI
     {
       Rhino.UI.Dialogs.KillSplash();
       Eto.Forms.MessageBox.Show(message, AppTitle(), MessageBoxButtons.OK, MessageBoxType.Error);
+    }
+
+    public static ShowMessageResult ShowMessage(string message, string title, ShowMessageButton buttons, ShowMessageIcon icon)
+    {
+      return Rhino.UI.Dialogs.ShowMessage(message, title, buttons, icon);
     }
 
     public static string AppTitle()

@@ -1,5 +1,4 @@
 using Microsoft.Win32;
-using Rhino.PersistentSettings;
 using Rhino.Runtime;
 using Rhino;
 

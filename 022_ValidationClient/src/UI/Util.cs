@@ -11,6 +11,9 @@ namespace ValidationClient.UI
   {
     public static bool Debug { get; set; } = false;
 
+    /// <summary>How the program names itself to the accounts and entitlements services.</summary>
+    public static TelteRa.RhinoAccounts.AppInfo AppInfo => new TelteRa.RhinoAccounts.AppInfo("Rhino", RhinoApp.Version.ToString());
+
     /// <summary>
     /// Logging must never throw, so every failure here is swallowed.
     /// </summary>

@@ -11,11 +11,48 @@ namespace Rhino
     /// <summary>Where the host takes typed lines from when no item is queued.</summary>
     internal static Func<string> LineSource = Console.ReadLine;
 
+    /// <summary>True when the host runs with no windows (no display to open them on).</summary>
+    public static bool IsRunningHeadless => string.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY"));
+
+    /// <summary>Whether the user allows the host to use the internet (the options setting; allowed by default).</summary>
+    public static bool IsInternetAccessAllowed { get; set; } = true;
+    /// <summary>The host's version.</summary>
+    public static Version Version => typeof(RhinoApp).Assembly.GetName().Version;
+
     public static void Write(string message) { Console.Write(message); }
     public static void Write(string format, params object[] args) { Console.Write(format, args); }
     public static void WriteLine() { Console.WriteLine(); }
     public static void WriteLine(string message) { Console.WriteLine(message); }
     public static void WriteLine(string format, params object[] args) { Console.WriteLine(format, args); }
+
+    /// <summary>Runs typed command lines; set by the host program.</summary>
+    internal static Func<string, bool> ScriptRunner;
+    /// <summary>Runs a macro (command names and the items for their prompts) through the host.</summary>
+    public static bool RunScript(string script, bool echo)
+    {
+      if (ScriptRunner == null || string.IsNullOrWhiteSpace(script)) return false;
+      if (echo) WriteLine(script);
+      return ScriptRunner(script);
+    }
+    public static bool RunScript(uint documentSerialNumber, string script, bool echo) { return RunScript(script, echo); }
+    public static bool RunScript(string script, string mruDisplayString, bool echo) { return RunScript(script, echo); }
+
+    /// <summary>Asks the licence service to refresh the licence: the service stand-in refuses.</summary>
+    public static bool RefreshRhinoLicense()
+    {
+      WriteLine("The licence service refused to refresh the licence.");
+      return false;
+    }
+
+    public static void SetCommandPrompt(string prompt) { if (!string.IsNullOrEmpty(prompt)) WriteLine(prompt); }
+    public static void SetCommandPrompt(string prompt, string promptDefault) { SetCommandPrompt(prompt); }
+    public static void SetCommandPromptMessage(string prompt) { SetCommandPrompt(prompt); }
+
+    /// <summary>Evaluates a text field formula such as %&lt;UserText("key")&gt;% for an object.</summary>
+    public static string ParseTextField(string formula, DocObjects.RhinoObject obj, DocObjects.RhinoObject topParentObject)
+    {
+      return TextFields.Evaluate(formula, obj, topParentObject);
+    }
 
     /// <summary>Queues the items typed after a command name for its prompts.</summary>
     internal static void QueueItems(IEnumerable<string> items)
@@ -24,6 +61,14 @@ namespace Rhino
     }
 
     internal static void ClearItems() { s_typed.Clear(); }
+
+    /// <summary>Removes and returns the items still queued.</summary>
+    internal static List<string> TakeItems()
+    {
+      var items = new List<string>(s_typed);
+      s_typed.Clear();
+      return items;
+    }
 
     /// <summary>The next typed item for a prompt, or null at the end of input.</summary>
     internal static string ReadItem()

@@ -8,7 +8,6 @@ using Rhino.DocObjects;
 using Rhino.FileIO;
 using Rhino.Geometry;
 using Rhino.Runtime;
-using Rhino.PersistentSettings;
 using Rhino.UI;
 using Rhino.UI.Controls;
 using Rhino.UI.DialogPanels;

@@ -7,7 +7,6 @@ using Rhino.Commands;
 using Rhino.DocObjects;
 using Rhino.FileIO;
 using Rhino.Geometry;
-using Rhino.PersistentSettings;
 using Rhino.Runtime;
 using Rhino.UI;
 using Rhino.UI.Controls;

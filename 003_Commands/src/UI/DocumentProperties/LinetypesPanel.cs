@@ -3,7 +3,6 @@ using Rhino;
 using Rhino.ApplicationSettings;
 using Rhino.Commands;
 using Rhino.DocObjects;
-using Rhino.PersistentSettings;
 using Rhino.Resources;
 using Rhino.UI;
 using Rhino.UI.Controls;

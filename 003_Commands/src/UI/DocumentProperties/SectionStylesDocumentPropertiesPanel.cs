@@ -2,7 +2,6 @@ using Eto.Forms;
 using Rhino;
 using Rhino.Commands;
 using Rhino.DocObjects;
-using Rhino.PersistentSettings;
 using Rhino.Resources;
 using Rhino.Runtime;
 using Rhino.UI;

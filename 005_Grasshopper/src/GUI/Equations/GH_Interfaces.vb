@@ -1012,6 +1012,26 @@ Namespace Grasshopper.Kernel
     ''' </summary>
     Sub NewInstanceGuid(ByVal newID As Guid)
 
+    ReadOnly Property HasInputGrip() As Boolean
+    ReadOnly Property HasOutputGrip() As Boolean
+    ReadOnly Property InputGrip() As PointF
+    ReadOnly Property OutputGrip() As PointF
+    Property Pivot() As PointF
+    Property ContentBox() As RectangleF
+    Property Bounds() As RectangleF
+    ReadOnly Property BalloonBox() As Rectangle
+    Function IsPickPoint(pt As PointF) As Boolean
+    Function IsPickPoint(rec As RectangleF, method As GH_PickBox) As Boolean
+    Function IsMenuPoint(pt As PointF) As Boolean
+    Function IsTtipPoint(pt As PointF) As Boolean
+    Function TooltipSetup(tooltip As IGH_Tooltip, canvas_location As PointF) As Boolean
+    ReadOnly Property IsTopLevel As Boolean
+    ReadOnly Property GetTopLevel As IGH_Attributes
+    Property Parent() As IGH_Attributes
+    ReadOnly Property PathName() As String
+    ReadOnly Property InstanceGuid() As System.Guid
+    Property Selected() As Boolean
+    Sub Render(iCanvas As GH_Canvas, iChannel As GH_CanvasChannel)
   End Interface 'IGH_Attributes
 
   ''' <summary>
@@ -1020,6 +1040,9 @@ Namespace Grasshopper.Kernel
   Friend Interface IGH_GumballAwareAttributes
     Inherits IGH_Attributes
     Sub ShowGumballs(ByVal show As Boolean)
+    ReadOnly Property GumballCount() As Integer
+    Sub HideAllGumballs()
+    Sub ShowAllGumballs()
   End Interface 'IGH_GumballAwareAttributes
 #End Region 'Attributes
 
@@ -1058,6 +1081,7 @@ Namespace Grasshopper.Kernel
     ''' to obj_ids.
     ''' </summary>
     Sub BakeGeometry(ByVal doc As Rhino.RhinoDoc, ByVal att As Rhino.DocObjects.ObjectAttributes, ByVal obj_ids As List(Of Guid))
+    ReadOnly Property IsBakeCapable() As Boolean
   End Interface 'IGH_BakeAwareObject
 
   ''' <summary>
@@ -1151,6 +1175,9 @@ Namespace Grasshopper.Kernel
     Function GetRenderFlags(ByVal context As GH_RenderContext) As GH_RenderFlags
     Function GetRenderHash() As Integer
     Sub Render(ByVal pipeline As GH_RenderPipeline)
+    ReadOnly Property DisplayItems As IEnumerable(Of GH_CustomPreviewItem)
+    Property IncludeInRender() As Boolean
+    Sub AppendCustomGeometry(args As GH_RenderArgs)
   End Interface 'IGH_CustomPreviewObject
 #End Region 'Custom preview
 #End Region 'Component Interfaces
@@ -1381,6 +1408,7 @@ Namespace Grasshopper.Kernel
   Public Interface IGH_PreviewData
     Sub DrawViewportWires(ByVal args As GH_PreviewWireArgs)
     Sub DrawViewportMeshes(ByVal args As GH_PreviewMeshArgs)
+    ReadOnly Property ClippingBox As BoundingBox
   End Interface 'IGH_PreviewData
 
   Public Interface IGH_PreviewMeshData
@@ -1391,6 +1419,10 @@ Namespace Grasshopper.Kernel
   Public Interface IGH_PreviewObject
     Sub DrawViewportWires(ByVal args As IGH_PreviewArgs)
     Sub DrawViewportMeshes(ByVal args As IGH_PreviewArgs)
+    Property Hidden() As Boolean
+    ReadOnly Property IsPreviewCapable() As Boolean
+    ReadOnly Property ClippingBox() As BoundingBox
+    Property [Hidden]() As Boolean
   End Interface 'IGH_PreviewObject
 
   ''' <summary>
@@ -1408,6 +1440,7 @@ Namespace Grasshopper.Kernel
     ''' RenderMaterial to apply.
     ''' </summary>
     Sub AppendRenderGeometry(ByVal args As GH_RenderArgs, ByVal material As Rhino.Render.RenderMaterial)
+    
   End Interface 'IGH_RenderAwareData
 
   ''' <summary>

@@ -27,6 +27,18 @@ Namespace Grasshopper.Kernel.Data
 
   Public Interface IGH_DataTree
     Function MergeWithParameter(param As IGH_Param) As Boolean
+    ReadOnly Property BranchCount() As Integer
+    Sub SimplifyPaths()
+    Sub RenumberPaths()
+    Sub RenumberPaths(mask As String)
+    Sub Flatten(Optional flatten_path As Grasshopper.Kernel.Data.GH_Path = Nothing)
+    Sub Graft(path As Grasshopper.Kernel.Data.GH_Path, Optional skip_nulls As Boolean = False)
+    Sub Graft(Optional skip_nulls As Boolean = False)
+    Sub MergeStructure([structure] As IGH_Structure, hint As IGH_TypeHint)
+    Sub Clear()
+    Sub ClearData()
+    Sub TrimExcess()
+    Function AllData() As List(Of T)
   End Interface
 
   Public Interface IGH_Structure
@@ -72,5 +84,12 @@ Namespace Grasshopper.Kernel.Data
     Sub Simplify(mode As GH_SimplificationMode)
 
     Function DataDescription(includeIndices As Boolean, includePaths As Boolean) As String
+    ReadOnly Property IsEmpty As Boolean
+    ReadOnly Property PathCount As Integer
+    ReadOnly Property Paths As IList(Of GH_Path)
+    ReadOnly Property StructureProxy As IList(Of System.Collections.IList)
+    ReadOnly Property TopologyDescription As String
+    ReadOnly Property Path(index As Integer) As GH_Path
+    Sub Reverse()
   End Interface
 End Namespace

@@ -38,5 +38,7 @@ Namespace Grasshopper.Kernel.Types
     ''' <returns></returns>
     Function IsCoincident(point As Point3d, tolerance As Double) As Boolean
 
+    Property IsLimited As Boolean
+    Property Limits As Box
   End Interface
 End Namespace

@@ -61,6 +61,10 @@ Namespace Grasshopper.Kernel.Types
     ''' </summary>
     Sub ClearCaches()
 
+    Property ReferenceID As Guid
+    ReadOnly Property IsReferencedGeometry As Boolean
+    ReadOnly Property IsGeometryLoaded As Boolean
+    ReadOnly Property Boundingbox As Rhino.Geometry.BoundingBox
   End Interface
 
   ''' <summary>

@@ -13,6 +13,11 @@ Namespace Grasshopper.Kernel.Types
 
     Function Duplicate() As IGH_Goo
     Overloads Function ToString() As String
+    ReadOnly Property IsValid As Boolean
+    ReadOnly Property IsValidWhyNot As String
+    ReadOnly Property TypeName As String
+    ReadOnly Property TypeDescription As String
+    Function CastTo(Of Q)(ByRef target As Q) As Boolean
 
     Function EmitProxy() As IGH_GooProxy
     Function CastFrom(source As Object) As Boolean
@@ -32,5 +37,7 @@ Namespace Grasshopper.Kernel.Types
     Function FromString([in] As String) As Boolean
     Function MutateString([in] As String) As String
     Sub Construct()
+    ReadOnly Property TypeName() As String
+    ReadOnly Property TypeDescription() As String
   End Interface
 End Namespace

@@ -77,6 +77,7 @@ Namespace Grasshopper.Kernel.Types
     <Browsable(False)>
     <EditorBrowsable(EditorBrowsableState.Never)>
     Function QC_CompareTo(other As IGH_QuickCast) As Integer
+    ReadOnly Property QC_Type As GH_QuickCastType
   End Interface
 
 End Namespace

@@ -15,5 +15,8 @@ Namespace Grasshopper.Kernel.Undo
     Sub Undo(doc As GH_Document)
     Sub Redo(doc As GH_Document)
 
+    ReadOnly Property State() As GH_UndoState
+    ReadOnly Property ExpiresDisplay() As Boolean
+    ReadOnly Property ExpiresSolution() As Boolean
   End Interface
 End Namespace

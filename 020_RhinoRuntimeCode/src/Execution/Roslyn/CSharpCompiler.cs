@@ -105,7 +105,7 @@ namespace Rhino.Runtime.Code.Execution.Roslyn
         oLevel = (cr.Kind == BuildKind.Release) ? OptimizationLevel.Release : OptimizationLevel.Debug;
 
       // Overflow checks are on, so arithmetic overflow in scripts throws at run time.
-      CSharpCompilationOptions options = new CSharpCompilationOptions(OutputKind.DynamicallyLinkedLibrary).WithOverflowChecks(true).WithPlatform(Platform.AnyCpu).WithOptimizationLevel(oLevel).WithAllowUnsafe(cr.AllowUnsafe);
+      CSharpCompilationOptions options = new CSharpCompilationOptions(OutputKind.DynamicallyLinkedLibrary).WithOverflowChecks(true).WithPlatform(Microsoft.CodeAnalysis.Platform.AnyCpu).WithOptimizationLevel(oLevel).WithAllowUnsafe(cr.AllowUnsafe);
       // When the requested framework kind differs from the running one, the desktop comparer is
       // used so references can still unify across framework assemblies.
       if (RhinoCode.GetTargetRuntimeFramework().Kind != cr.TargetFramework.Kind)

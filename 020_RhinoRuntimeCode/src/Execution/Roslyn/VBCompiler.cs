@@ -65,7 +65,7 @@ namespace Rhino.Runtime.Code.Execution.Roslyn
       // and other kinds are all optimized.
       VisualBasicCompilationOptions options = new VisualBasicCompilationOptions(OutputKind.DynamicallyLinkedLibrary).
                                              WithOverflowChecks(true).
-                                             WithPlatform(Platform.AnyCpu).
+                                             WithPlatform(Microsoft.CodeAnalysis.Platform.AnyCpu).
                                              WithOptimizationLevel(cr.Kind == BuildKind.Debug ? OptimizationLevel.Debug : OptimizationLevel.Release);
       // A framework kind that differs from the running one switches to the desktop identity
       // comparer, as in the C# compiler.

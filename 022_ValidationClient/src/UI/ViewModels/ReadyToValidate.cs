@@ -2,7 +2,6 @@ using Eto.Drawing;
 using Eto.Forms;
 using Rhino.Resources;
 using Rhino.Resources.Assets.Rhino.Eto;
-using Rhino.Resources.Assets.Rhino.Eto.PNG;
 using Rhino.UI;
 using ValidationClient.UI.Models;
 

@@ -11,7 +11,7 @@ namespace Rhino.Commands
     public abstract string EnglishName { get; }
     public virtual string LocalName { get { return EnglishName; } }
 
-    public Guid Id
+    public virtual Guid Id
     {
       get
       {
@@ -20,11 +20,44 @@ namespace Rhino.Commands
       }
     }
 
-    public Rhino.PlugIns.PlugIn PlugIn { get; internal set; }
+    Rhino.PlugIns.PlugIn m_plugin;
+    public Rhino.PlugIns.PlugIn PlugIn
+    {
+      get { return m_plugin; }
+      internal set { m_plugin = value; value?.AddCommand(this); }
+    }
+
+    Rhino.PersistentSettings m_settings;
+    /// <summary>The command's settings, kept for the session.</summary>
+    public Rhino.PersistentSettings Settings
+    {
+      get { return m_settings ?? (m_settings = PlugIn != null ? PlugIn.Settings.AddChild(EnglishName) : new Rhino.PersistentSettings()); }
+    }
 
     protected abstract Result RunCommand(RhinoDoc doc, RunMode mode);
 
     /// <summary>Called by the host to run the command.</summary>
-    internal Result Run(RhinoDoc doc, RunMode mode) { return RunCommand(doc, mode); }
+    internal Result Run(RhinoDoc doc, RunMode mode)
+    {
+      s_running.Add(this);
+      BeginCommand?.Invoke(this, new CommandEventArgs(this, doc, Result.Nothing));
+      var rc = Result.Failure;
+      try { rc = RunCommand(doc, mode); return rc; }
+      finally
+      {
+        s_running.Remove(this);
+        EndCommand?.Invoke(this, new CommandEventArgs(this, doc, rc));
+      }
+    }
+
+    static readonly System.Collections.Generic.List<Command> s_running = new System.Collections.Generic.List<Command>();
+    /// <summary>True while a command runs.</summary>
+    public static bool InCommand() { return s_running.Count > 0; }
+    public static bool InScriptRunnerCommand() { return false; }
+    public static event EventHandler<CommandEventArgs> BeginCommand;
+    public static event EventHandler<CommandEventArgs> EndCommand;
+    public static event EventHandler<UndoRedoEventArgs> UndoRedo;
+    /// <summary>The URL of the command's help page.</summary>
+    public virtual string CommandContextHelpUrl => null;
   }
 }

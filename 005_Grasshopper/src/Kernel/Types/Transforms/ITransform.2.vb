@@ -15,5 +15,6 @@ Namespace Grasshopper.Kernel.Types.Transforms
     Function ToMatrix() As Rhino.Geometry.Transform
     Overloads Function ToString() As String
     Function Duplicate() As ITransform
+    ReadOnly Property Name() As String
   End Interface
 End Namespace

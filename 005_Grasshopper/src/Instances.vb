@@ -1,0 +1,205 @@
+Imports Grasshopper.GUI
+Imports Grasshopper.GUI.Canvas
+Imports Grasshopper.Kernel
+
+Namespace Grasshopper
+  ''' <summary>
+  ''' Holds the single instances of the session: the servers, the editor and its canvas.
+  ''' </summary>
+  Public NotInheritable Class Instances
+    Private Sub New()
+    End Sub
+
+    ''' <summary>Id of the host plug-in that carries the program.</summary>
+    Public Shared ReadOnly GrasshopperPluginId As New Guid("B45A29B1-4343-4035-989E-044E8580D9CF")
+
+#Region "host"
+    ''' <summary>The active document of the host.</summary>
+    Public Shared ReadOnly Property ActiveRhinoDoc As Rhino.RhinoDoc
+      Get
+        Return Rhino.RhinoDoc.ActiveDoc
+      End Get
+    End Property
+
+    ''' <summary>Redraws the views of the active host document.</summary>
+    Public Shared Sub RedrawAll()
+      Dim doc As Rhino.RhinoDoc = ActiveRhinoDoc
+      If doc IsNot Nothing Then doc.Views.Redraw()
+    End Sub
+
+    ''' <summary>Gets whether the session runs without an editor window.</summary>
+    Public Shared ReadOnly Property RunningHeadless As Boolean
+      Get
+        Return m_documentEditor Is Nothing
+      End Get
+    End Property
+
+    ''' <summary>Makes the calling thread use the invariant culture, unless the setting is off.</summary>
+    Public Shared Sub EnforceInvariantCulture()
+      If Not Settings.GetValue("EnforceInvariantCulture", True) Then Exit Sub
+      Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+    End Sub
+#End Region
+
+#Region "servers"
+    Private Shared m_settings As GH_SettingsServer
+    Private Shared m_componentServer As GH_ComponentServer
+    Private Shared m_documentServer As GH_DocumentServer
+    Private Shared m_cursorServer As GH_CursorServer
+
+    Public Shared ReadOnly Property Settings As GH_SettingsServer
+      Get
+        If m_settings Is Nothing Then m_settings = New GH_SettingsServer("grasshopper_kernel")
+        Return m_settings
+      End Get
+    End Property
+
+    Public Shared ReadOnly Property SettingsServer As GH_SettingsServer
+      Get
+        Return Settings
+      End Get
+    End Property
+
+    Public Shared ReadOnly Property IsComponentServer As Boolean
+      Get
+        Return m_componentServer IsNot Nothing
+      End Get
+    End Property
+
+    Public Shared ReadOnly Property ComponentServer As GH_ComponentServer
+      Get
+        If m_componentServer Is Nothing Then m_componentServer = New GH_ComponentServer()
+        Return m_componentServer
+      End Get
+    End Property
+
+    Public Shared ReadOnly Property IsDocumentServer As Boolean
+      Get
+        Return m_documentServer IsNot Nothing
+      End Get
+    End Property
+
+    Public Shared ReadOnly Property DocumentServer As GH_DocumentServer
+      Get
+        If m_documentServer Is Nothing Then m_documentServer = New GH_DocumentServer()
+        Return m_documentServer
+      End Get
+    End Property
+
+    Public Shared ReadOnly Property IsCursorServer As Boolean
+      Get
+        Return m_cursorServer IsNot Nothing
+      End Get
+    End Property
+
+    Public Shared ReadOnly Property CursorServer As GH_CursorServer
+      Get
+        If m_cursorServer Is Nothing Then m_cursorServer = New GH_CursorServer()
+        Return m_cursorServer
+      End Get
+    End Property
+#End Region
+
+#Region "editor and canvas"
+    Private Shared m_documentEditor As GH_DocumentEditor
+    Private Shared m_activeCanvas As GH_Canvas
+
+    Public Shared Event CanvasCreated(ByVal canvas As GH_Canvas)
+    Public Shared Event CanvasDestroyed(ByVal canvas As GH_Canvas)
+
+    Public Shared ReadOnly Property IsDocumentEditor As Boolean
+      Get
+        Return m_documentEditor IsNot Nothing
+      End Get
+    End Property
+
+    Public Shared ReadOnly Property DocumentEditor As GH_DocumentEditor
+      Get
+        Return m_documentEditor
+      End Get
+    End Property
+
+    Public Shared Sub SetDocumentEditor(ByVal editor As GH_DocumentEditor)
+      m_documentEditor = editor
+    End Sub
+
+    ''' <summary>Hides the editor (while the user picks in the host views).</summary>
+    Public Shared Sub DocumentEditorFadeOut()
+      If m_documentEditor Is Nothing OrElse m_documentEditor.IsDisposed Then Return
+      m_documentEditor.Hide()
+    End Sub
+
+    ''' <summary>Shows the editor again after DocumentEditorFadeOut.</summary>
+    Public Shared Sub DocumentEditorFadeIn()
+      If m_documentEditor Is Nothing OrElse m_documentEditor.IsDisposed Then Return
+      m_documentEditor.Show()
+    End Sub
+
+    Public Shared Property AutoShowBanner As Boolean
+      Get
+        Return Settings.GetValue("Banner:AutoShow", True)
+      End Get
+      Set(ByVal value As Boolean)
+        Settings.SetValue("Banner:AutoShow", value)
+      End Set
+    End Property
+
+    Public Shared Property AutoHideBanner As Boolean
+      Get
+        Return Settings.GetValue("Banner:AutoHide", True)
+      End Get
+      Set(ByVal value As Boolean)
+        Settings.SetValue("Banner:AutoHide", value)
+      End Set
+    End Property
+
+    ''' <summary>The canvas of the editor, or Nothing.</summary>
+    Public Shared ReadOnly Property ActiveCanvas As GH_Canvas
+      Get
+        If m_activeCanvas IsNot Nothing AndAlso m_activeCanvas.IsDisposed Then m_activeCanvas = Nothing
+        Return m_activeCanvas
+      End Get
+    End Property
+
+    ''' <summary>The document shown on the active canvas, or Nothing.</summary>
+    Public Shared ReadOnly Property ActiveDocument As GH_Document
+      Get
+        Dim canvas As GH_Canvas = ActiveCanvas
+        If canvas Is Nothing Then Return Nothing
+        Return canvas.Document
+      End Get
+    End Property
+
+    Friend Shared Sub OnCanvasCreated(ByVal canvas As GH_Canvas)
+      m_activeCanvas = canvas
+      RaiseEvent CanvasCreated(canvas)
+    End Sub
+
+    Friend Shared Sub OnCanvasDestroyed(ByVal canvas As GH_Canvas)
+      If m_activeCanvas Is canvas Then m_activeCanvas = Nothing
+      RaiseEvent CanvasDestroyed(canvas)
+    End Sub
+
+    Public Shared Sub RedrawCanvas()
+      Dim canvas As GH_Canvas = ActiveCanvas
+      If canvas IsNot Nothing Then canvas.Refresh()
+    End Sub
+
+    Public Shared Sub InvalidateCanvas()
+      Dim canvas As GH_Canvas = ActiveCanvas
+      If canvas IsNot Nothing Then canvas.Invalidate()
+    End Sub
+
+    ''' <summary>Rebuilds the canvas content and redraws it.</summary>
+    Public Shared Sub RegenCanvas()
+      Dim canvas As GH_Canvas = ActiveCanvas
+      If canvas IsNot Nothing Then canvas.ScheduleRegen(0)
+    End Sub
+
+    Public Shared Sub RegenAll()
+      RegenCanvas()
+      RedrawAll()
+    End Sub
+#End Region
+  End Class
+End Namespace

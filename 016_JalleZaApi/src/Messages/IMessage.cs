@@ -1,0 +1,10 @@
+namespace JalleZa.Api.Messages
+{
+	/// <summary>
+	/// An update message from the server: the kind of change it reports.
+	/// </summary>
+	public interface IMessage
+	{
+		EventType Event { get; }
+	}
+}

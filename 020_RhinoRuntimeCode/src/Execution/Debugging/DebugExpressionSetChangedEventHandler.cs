@@ -1,0 +1,4 @@
+namespace Rhino.Runtime.Code.Execution.Debugging
+{
+  public delegate void DebugExpressionSetChangedEventHandler(DebugExpressionSet expressions);
+}

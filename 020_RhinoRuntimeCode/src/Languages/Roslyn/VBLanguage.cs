@@ -1,0 +1,35 @@
+using System;
+using System.Collections.Generic;
+
+namespace Rhino.Runtime.Code.Languages.Roslyn
+{
+  /// <summary>
+  /// The Visual Basic script language, compiled with Roslyn. A script names it with a "#! vb"
+  /// header line (after a comment mark) or a .vb file.
+  /// </summary>
+  public sealed class VBLanguage : Language<VBScriptCode>
+  {
+    public static LanguageIdentity Identity { get; } = new LanguageIdentity("Visual Basic", "mcneel.roslyn.visualbasic", new Version(16, 9, 0));
+
+    static readonly ILanguageSpecifier[] s_specifiers =
+    {
+      TextLanguageSpecifier.HashBang,
+      new StorageExtensionLanguageSpecifier("Visual Basic script", "vb", LanguageSpec.VisualBasic),
+    };
+
+    /// <summary>
+    /// Registers the language with the runtime, once.
+    /// </summary>
+    public static void Register(LanguageRegistry registry)
+    {
+      if (registry.OfIdentity(Identity) is null)
+        registry.Register(new VBLanguage());
+    }
+
+    public override LanguageIdentity Id => Identity;
+    public override IEnumerable<ILanguageSpecifier> Specifiers => s_specifiers;
+    public override VBScriptCode CreateCode() => new VBScriptCode(this);
+    public override LanguageStoredLibrary CreateLibrary(Uri uri) => LanguageStoredLibrary.Empty;
+    public override LanguageSourceLibrary CreateLibrary(string name) => LanguageSourceLibrary.Empty;
+  }
+}

@@ -1,0 +1,6 @@
+namespace Rhino.Runtime.Code.Storage
+{
+  public interface IStorageSiteFastLibraryMutable : IStorageSiteFastLibrary, IStorageSiteLibraryMutable
+  {
+  }
+}

@@ -1,0 +1,4 @@
+namespace Rhino.Runtime.Code.Storage.Local
+{
+  public delegate void DirectoryWatcherEventHandler();
+}

@@ -1,0 +1,4 @@
+namespace Rhino.Runtime.Code.Storage
+{
+  public delegate void StorageEventHandler(IStorage storage);
+}

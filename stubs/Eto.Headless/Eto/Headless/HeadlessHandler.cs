@@ -1,0 +1,176 @@
+// Headless Eto platform: the one handler behind every Eto widget. It keeps the values set on it,
+// raises the widget's On<Name>Changed callback when a value changes, and shows windows and
+// dialogs without drawing them: Show/ShowModal raise Shown, give HeadlessPlatform.Showing a
+// chance to drive the window, and return at once.
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Reflection;
+using System.Threading.Tasks;
+using Eto.Forms;
+
+namespace Eto.Headless
+{
+  public class HeadlessHandler
+  {
+    readonly Dictionary<string, object> _values = new Dictionary<string, object>();
+
+    /// <summary>The widget this handler belongs to (none for message boxes and shared handlers).</summary>
+    public Widget Widget { get; private set; }
+
+    /// <summary>The Eto handler interface this handler implements.</summary>
+    public Type HandlerType { get; internal set; }
+
+    /// <summary>A value set on the handler, or the default it answers.</summary>
+    public object Get(string name, Type type)
+    {
+      object value;
+      lock (_values)
+        if (_values.TryGetValue(name, out value)) return value;
+      switch (name)
+      {
+        case "Enabled": case "Visible": return true;
+        case "SelectedIndex": return -1;
+        case "ID": return null;
+        case "Width": return ((Drawing.Size)Get("Size", typeof(Drawing.Size))).Width;
+        case "Height": return ((Drawing.Size)Get("Size", typeof(Drawing.Size))).Height;
+      }
+      return DefaultOf(type);
+    }
+
+    /// <summary>Sets a value as the platform would, raising the widget's On<Name>Changed when it changes.</summary>
+    public void Set(string name, object value)
+    {
+      object old;
+      bool had;
+      lock (_values)
+      {
+        had = _values.TryGetValue(name, out old);
+        _values[name] = value;
+      }
+      if (name == "Width" || name == "Height")
+      {
+        var size = (Drawing.Size)Get("Size", typeof(Drawing.Size));
+        if (name == "Width") size.Width = (int)value; else size.Height = (int)value;
+        Set("Size", size);
+        return;
+      }
+      if (had ? Equals(old, value) : value == null) return;
+      Raise("On" + name + "Changed", EventArgs.Empty);
+    }
+
+    /// <summary>Calls the widget's callback of that name (as a native control does when the user acts).</summary>
+    public bool Raise(string callbackName, EventArgs e)
+    {
+      var source = Widget as ICallbackSource;
+      var callback = source?.Callback;
+      if (callback == null) return false;
+      var method = callback.GetType().GetMethod(callbackName, BindingFlags.Public | BindingFlags.Instance);
+      if (method == null || method.GetParameters().Length != 2) return false;
+      if (!method.GetParameters()[1].ParameterType.IsInstanceOfType(e)) return false;
+      try { method.Invoke(callback, new object[] { Widget, e }); }
+      catch (TargetInvocationException ex) { System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(ex.InnerException).Throw(); }
+      return true;
+    }
+
+    protected object Dispatch(int index, object[] args)
+    {
+      var method = HandlerBuilder.Method(index);
+      var name = method.Name;
+      if (method.IsSpecialName && name.StartsWith("get_") && args.Length == 0) return Get(name.Substring(4), method.ReturnType);
+      if (method.IsSpecialName && name.StartsWith("set_") && args.Length == 1)
+      {
+        if (name == "set_Widget") Widget = (Widget)args[0];
+        else Set(name.Substring(4), args[0]);
+        return null;
+      }
+      switch (name)
+      {
+        case "Show":
+          if (args.Length == 0 && Widget is Window) { Open(false); return null; }
+          break;
+        case "ShowModal":
+          Open(true);
+          return null;
+        case "ShowModalAsync":
+          Open(true);
+          return Task.FromResult(0);
+        case "Close":
+          if (Widget is Window) { Close(); return null; }
+          break;
+        case "ShowDialog":
+          if (method.ReturnType == typeof(DialogResult)) return ShowDialog();
+          break;
+        case "Invoke":
+        case "AsyncInvoke":
+          if (args.Length == 1 && args[0] is Action) { ((Action)args[0])(); return null; }
+          break;
+        case "Create":
+          if (args.Length >= 2 && args[0] is int && args[1] is int && typeof(Drawing.Image.IHandler).IsAssignableFrom(HandlerType))
+            _values["Size"] = new Drawing.Size((int)args[0], (int)args[1]);
+          break;
+        case "TryGetObject":
+          args[2] = null;
+          return false;
+      }
+      return DefaultOf(method.ReturnType);
+    }
+
+    void Open(bool modal)
+    {
+      _values["Visible"] = true;
+      _values["IsOpen"] = true;
+      Raise("OnShown", EventArgs.Empty);
+      HeadlessPlatform.OnShowing(new ShowingEventArgs(this, modal));
+      // a modal window returns at once: what the code left open is closed as the user would
+      if (modal && IsOpen) Close();
+    }
+
+    /// <summary>Whether the window is shown and not closed yet.</summary>
+    public bool IsOpen => _values.ContainsKey("IsOpen") && (bool)_values["IsOpen"];
+
+    void Close()
+    {
+      if (!IsOpen) return;
+      var closing = new CancelEventArgs();
+      Raise("OnClosing", closing);
+      if (closing.Cancel) return;
+      _values["IsOpen"] = false;
+      _values["Visible"] = false;
+      Raise("OnClosed", EventArgs.Empty);
+    }
+
+    DialogResult ShowDialog()
+    {
+      var e = new ShowingEventArgs(this, true) { Result = DefaultResult() };
+      HeadlessPlatform.OnShowing(e);
+      return e.Result is DialogResult ? (DialogResult)e.Result : DialogResult.None;
+    }
+
+    // A message box answers with its default button; other common dialogs are cancelled.
+    DialogResult DefaultResult()
+    {
+      if (HandlerType != typeof(MessageBox.IHandler)) return DialogResult.Cancel;
+      var buttons = (MessageBoxButtons)Get("Buttons", typeof(MessageBoxButtons));
+      var yes = buttons == MessageBoxButtons.YesNo || buttons == MessageBoxButtons.YesNoCancel;
+      switch ((MessageBoxDefaultButton)Get("DefaultButton", typeof(MessageBoxDefaultButton)))
+      {
+        case MessageBoxDefaultButton.No: return DialogResult.No;
+        case MessageBoxDefaultButton.Cancel: return DialogResult.Cancel;
+      }
+      return yes ? DialogResult.Yes : DialogResult.Ok;
+    }
+
+    static object DefaultOf(Type type)
+    {
+      if (type == typeof(void)) return null;
+      if (type == typeof(string)) return "";
+      if (type.IsValueType) return Activator.CreateInstance(type);
+      if (type.IsArray) return Array.CreateInstance(type.GetElementType(), 0);
+      if (type.IsInterface && type.IsGenericType && type.GetGenericArguments().Length == 1
+          && type.IsAssignableFrom(type.GetGenericArguments()[0].MakeArrayType()))
+        return Array.CreateInstance(type.GetGenericArguments()[0], 0);
+      return null;
+    }
+  }
+}

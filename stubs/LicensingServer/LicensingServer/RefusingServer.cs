@@ -1,0 +1,98 @@
+// Stand-in for the licensing servers: an HTTP and websocket server on 127.0.0.1 that refuses
+// every request (403 and a refusal body) and grants nothing. Through its websocket it can void
+// the leases of the clients connected to it.
+using System;
+using System.Collections.Generic;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using Newtonsoft.Json;
+using WebSocketSharp.Server;
+
+namespace LicensingServer
+{
+  public class RefusingServer : IDisposable
+  {
+    /// <summary>The refusal's error code: the user has no licence to lease.</summary>
+    public const string RefusalError = "ErrorUserLeaseNoLicenses";
+    public const string RefusalMessage = "This licensing server grants no licence.";
+
+    readonly HttpServer _server;
+    readonly List<string> _requests = new List<string>();
+
+    public RefusingServer(int port = 0)
+    {
+      if (port == 0)
+      {
+        var probe = new TcpListener(IPAddress.Loopback, 0);
+        probe.Start();
+        port = ((IPEndPoint)probe.LocalEndpoint).Port;
+        probe.Stop();
+      }
+      _server = new HttpServer(IPAddress.Loopback, port);
+      _server.Log.Output = (data, file) => { };
+      _server.OnGet += (s, e) => Refuse(e);
+      _server.OnPost += (s, e) => Refuse(e);
+      _server.OnPut += (s, e) => Refuse(e);
+      _server.OnDelete += (s, e) => Refuse(e);
+      _server.OnHead += (s, e) => Refuse(e);
+      foreach (var version in new[] { "v0", "v1" })
+        _server.AddWebSocketService<LeaseSocket>("/" + version + "/websocket", socket => socket.Server = this);
+      Url = "http://127.0.0.1:" + port + "/";
+    }
+
+    /// <summary>The server's address, for the LICENSING_SERVER_URL setting.</summary>
+    public string Url { get; }
+
+    /// <summary>The requests received, as "METHOD /path?query".</summary>
+    public IReadOnlyList<string> Requests { get { lock (_requests) return _requests.ToArray(); } }
+
+    internal readonly List<LeaseSocket> Sockets = new List<LeaseSocket>();
+
+    /// <summary>The number of lease clients connected to the websocket.</summary>
+    public int ConnectedClients { get { lock (Sockets) return Sockets.Count; } }
+
+    public RefusingServer Start()
+    {
+      _server.Start();
+      return this;
+    }
+
+    internal void Log(string request)
+    {
+      lock (_requests) _requests.Add(request);
+    }
+
+    void Refuse(HttpRequestEventArgs e)
+    {
+      Log(e.Request.HttpMethod + " " + e.Request.RawUrl);
+      var response = e.Response;
+      response.StatusCode = (int)HttpStatusCode.Forbidden;
+      if (e.Request.HttpMethod == "HEAD") { response.Close(); return; }
+      var body = Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(new Dictionary<string, object>
+      {
+        ["status"] = "refused",
+        ["Error"] = RefusalError,
+        ["Message"] = RefusalMessage,
+      }));
+      response.ContentType = "application/json";
+      response.ContentEncoding = Encoding.UTF8;
+      response.ContentLength64 = body.Length;
+      response.OutputStream.Write(body, 0, body.Length);
+      response.Close();
+    }
+
+    /// <summary>Voids the lease of every connected client (cmdLeaseVoid), as a licence administrator would.</summary>
+    public void VoidLeases(bool autoRenegotiate)
+    {
+      LeaseSocket[] sockets;
+      lock (Sockets) sockets = Sockets.ToArray();
+      foreach (var socket in sockets) socket.VoidLease(autoRenegotiate);
+    }
+
+    public void Dispose()
+    {
+      if (_server.IsListening) _server.Stop();
+    }
+  }
+}

@@ -1,0 +1,125 @@
+// Stand-in for the CAD host's print and capture settings: the page, its area, the viewport and
+// what to draw; it maps model points onto the page.
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using Rhino.Geometry;
+
+namespace Rhino.Display
+{
+  public class ViewCaptureSettings
+  {
+    RhinoViewport m_viewport;
+    bool m_scale_to_fit;
+
+    public ViewCaptureSettings() { }
+
+    public RhinoDoc Document { get; set; }
+    /// <summary>Dots per inch of the page.</summary>
+    public double Resolution { get; set; } = 72.0;
+    /// <summary>The print width of curves whose plot weight is the default.</summary>
+    public double DefaultPrintWidthMillimeters { get; set; } = 0.25;
+    public bool DrawBackground { get; set; } = true;
+    public bool DrawGrid { get; set; } = true;
+    public bool DrawAxis { get; set; } = true;
+    public bool DrawSelectedObjectsOnly { get; set; }
+    public bool RasterMode { get; set; }
+
+    /// <summary>The page size in dots.</summary>
+    public Size MediaSize { get; private set; }
+    /// <summary>The area of the page the view is drawn in, in dots.</summary>
+    public Rectangle CropRectangle { get; private set; }
+
+    public bool SetLayout(Size mediaSize, Rectangle cropRectangle)
+    {
+      if (mediaSize.Width <= 0 || mediaSize.Height <= 0 || cropRectangle.Width <= 0 || cropRectangle.Height <= 0) return false;
+      MediaSize = mediaSize;
+      CropRectangle = cropRectangle;
+      return true;
+    }
+
+    public bool SetViewport(RhinoViewport viewport)
+    {
+      if (viewport == null) return false;
+      m_viewport = viewport;
+      return true;
+    }
+
+    public void SetModelScaleToFit(bool promptOnChange) { m_scale_to_fit = true; }
+
+    /// <summary>The objects the capture draws: visible ones, or only the selected ones when asked.</summary>
+    internal List<DocObjects.RhinoObject> ObjectsToDraw()
+    {
+      var list = new List<DocObjects.RhinoObject>();
+      if (Document == null) return list;
+      foreach (var obj in Document.Objects)
+      {
+        if (!obj.Visible) continue;
+        if (DrawSelectedObjectsOnly && obj.IsSelected(false) == 0) continue;
+        list.Add(obj);
+      }
+      return list;
+    }
+
+    /// <summary>Dots per millimetre of the page.</summary>
+    internal double DotsPerMillimeter => Resolution / 25.4;
+
+    /// <summary>
+    /// Maps model points onto the page. The view is a parallel projection along the viewport's
+    /// camera; with scale-to-fit the objects fill the crop area (less a small margin), otherwise one model unit prints at
+    /// its true size around the camera target.
+    /// </summary>
+    internal Func<Point3d, PointF> PageMapping(IEnumerable<DocObjects.RhinoObject> objects)
+    {
+      var viewport = m_viewport ?? new RhinoViewport();
+      var z = -viewport.CameraDirection;
+      if (!z.Unitize()) z = Vector3d.ZAxis;
+      var y = viewport.CameraUp - z * (viewport.CameraUp * z);
+      if (!y.Unitize())
+      {
+        var cy = viewport.ConstructionPlane().YAxis;
+        y = cy - z * (cy * z);
+        if (!y.Unitize()) y = Vector3d.YAxis;
+      }
+      var x = Vector3d.CrossProduct(y, z);
+      x.Unitize();
+      var origin = viewport.CameraTarget;
+      Func<Point3d, PointF> project = p =>
+      {
+        var d = p - origin;
+        return new PointF((float)(d * x), (float)(d * y));
+      };
+
+      var crop = CropRectangle;
+      double scale = DotsPerMillimeter * RhinoMath.UnitScale(Document?.ModelUnitSystem ?? UnitSystem.Millimeters, UnitSystem.Millimeters);
+      double cx = 0, cy0 = 0;
+      if (m_scale_to_fit)
+      {
+        double x0 = double.MaxValue, y0 = double.MaxValue, x1 = double.MinValue, y1 = double.MinValue;
+        foreach (var obj in objects)
+        {
+          var box = obj.GetBoundingBox();
+          if (!box.IsValid) continue;
+          foreach (var corner in box.GetCorners())
+          {
+            var q = project(corner);
+            x0 = Math.Min(x0, q.X); y0 = Math.Min(y0, q.Y); x1 = Math.Max(x1, q.X); y1 = Math.Max(y1, q.Y);
+          }
+        }
+        if (x1 >= x0)
+        {
+          cx = (x0 + x1) / 2; cy0 = (y0 + y1) / 2;
+          double w = x1 - x0, h = y1 - y0;
+          if (w > RhinoMath.ZeroTolerance || h > RhinoMath.ZeroTolerance)
+            scale = 0.95 * Math.Min(w > RhinoMath.ZeroTolerance ? crop.Width / w : double.MaxValue, h > RhinoMath.ZeroTolerance ? crop.Height / h : double.MaxValue);
+        }
+      }
+      double pcx = crop.X + crop.Width / 2.0, pcy = crop.Y + crop.Height / 2.0;
+      return p =>
+      {
+        var q = project(p);
+        return new PointF((float)(pcx + (q.X - cx) * scale), (float)(pcy - (q.Y - cy0) * scale));
+      };
+    }
+  }
+}

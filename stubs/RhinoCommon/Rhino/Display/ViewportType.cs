@@ -1,0 +1,10 @@
+// Stand-in for the host's viewport kinds.
+namespace Rhino.Display
+{
+  public enum ViewportType
+  {
+    StandardModelingViewport = 0,
+    PageViewMainViewport = 1,
+    DetailViewport = 2
+  }
+}

@@ -1,0 +1,95 @@
+// Stand-in for the host's hatch pattern: fill type and line families; reads .pat files.
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using Rhino.Geometry;
+
+namespace Rhino.DocObjects
+{
+  [Serializable]
+  public class HatchPattern : ModelComponent
+  {
+    List<HatchLine> m_lines = new List<HatchLine>();
+
+    public HatchPattern() { }
+
+    public override ModelComponentType ComponentType => ModelComponentType.HatchPattern;
+    public string Description { get; set; }
+    public HatchPatternFillType FillType { get; set; } = HatchPatternFillType.Lines;
+    public IEnumerable<HatchLine> HatchLines => m_lines.ToArray();
+    public int HatchLineCount => m_lines.Count;
+    public int AddHatchLine(HatchLine hatchLine) { m_lines.Add(hatchLine); return m_lines.Count - 1; }
+    public bool RemoveHatchLine(int index) { if (index < 0 || index >= m_lines.Count) return false; m_lines.RemoveAt(index); return true; }
+    public void RemoveAllHatchLines() { m_lines.Clear(); }
+    public int SetHatchLines(IEnumerable<HatchLine> hatchLines) { m_lines = hatchLines?.ToList() ?? new List<HatchLine>(); return m_lines.Count; }
+
+    public HatchPattern Duplicate()
+    {
+      var h = (HatchPattern)MemberwiseClone();
+      h.m_lines = new List<HatchLine>(m_lines);
+      h.CopyUserStringsFrom(this);
+      return h;
+    }
+    internal override string CrcContent()
+    {
+      var inv = CultureInfo.InvariantCulture;
+      return FillType + "|" + string.Join(";", m_lines.Select(l => string.Format(inv, "{0},{1},{2},{3},{4},{5}", l.AngleRadians, l.BasePoint.X, l.BasePoint.Y, l.Offset.X, l.Offset.Y, string.Join(",", l.Dashes))));
+    }
+
+    /// <summary>Reads the patterns of a .pat file ("*name, description" then "angle, x, y, dx, dy [, dashes]" lines).</summary>
+    public static HatchPattern[] ReadFromFile(string filename, bool quiet)
+    {
+      if (!File.Exists(filename)) return new HatchPattern[0];
+      var result = new List<HatchPattern>();
+      HatchPattern current = null;
+      var inv = CultureInfo.InvariantCulture;
+      foreach (var raw in File.ReadAllLines(filename))
+      {
+        var line = raw.Trim();
+        int comment = line.IndexOf(';');
+        if (comment >= 0) line = line.Substring(0, comment).Trim();
+        if (line.Length == 0) continue;
+        if (line[0] == '*')
+        {
+          var head = line.Substring(1).Split(new[] { ',' }, 2);
+          current = new HatchPattern { Name = head[0].Trim(), Description = head.Length > 1 ? head[1].Trim() : string.Empty };
+          result.Add(current);
+          continue;
+        }
+        if (current == null) continue;
+        var parts = line.Split(',').Select(p => p.Trim()).ToArray();
+        if (parts.Length < 5) continue;
+        var v = new double[parts.Length];
+        bool ok = true;
+        for (int i = 0; i < parts.Length; i++) ok &= double.TryParse(parts[i], NumberStyles.Float, inv, out v[i]);
+        if (!ok) continue;
+        current.AddHatchLine(new HatchLine(RhinoMath.ToRadians(v[0]), new Point2d(v[1], v[2]), new Vector2d(v[3], v[4]), v.Skip(5)));
+      }
+      foreach (var p in result) if (p.HatchLineCount == 0) p.FillType = HatchPatternFillType.Solid;
+      return result.ToArray();
+    }
+
+    /// <summary>The patterns every document starts with.</summary>
+    public static class Defaults
+    {
+      static HatchPattern Lines(string name, params HatchLine[] lines)
+      {
+        var h = new HatchPattern { Name = name, FillType = HatchPatternFillType.Lines };
+        h.SetHatchLines(lines);
+        return h;
+      }
+      static HatchLine L(double degrees, double offset) { return new HatchLine(RhinoMath.ToRadians(degrees), Point2d.Origin, new Vector2d(0, offset), null); }
+      public static HatchPattern Solid => new HatchPattern { Name = "Solid", FillType = HatchPatternFillType.Solid };
+      public static HatchPattern Hatch1 => Lines("Hatch1", L(45, 0.125));
+      public static HatchPattern Hatch2 => Lines("Hatch2", L(45, 0.5), new HatchLine(RhinoMath.ToRadians(45), new Point2d(0, 0.125), new Vector2d(0, 0.5), null));
+      public static HatchPattern Hatch3 => Lines("Hatch3", L(45, 0.125), L(135, 0.125));
+      public static HatchPattern HatchDash => Lines("HatchDash", L(45, 0.125), new HatchLine(RhinoMath.ToRadians(135), Point2d.Origin, new Vector2d(0, 0.125), new[] { 0.125, -0.125 }));
+      public static HatchPattern Grid => Lines("Grid", L(0, 0.25), L(90, 0.25));
+      public static HatchPattern Grid60 => Lines("Grid60", L(0, 0.25), L(60, 0.25), L(120, 0.25));
+      public static HatchPattern Plus => Lines("Plus", new HatchLine(0, new Point2d(-0.125, 0), new Vector2d(0, 1), new[] { 0.25, -0.75 }), new HatchLine(Math.PI / 2, new Point2d(0, -0.125), new Vector2d(0, 1), new[] { 0.25, -0.75 }));
+      public static HatchPattern Squares => Lines("Squares", new HatchLine(0, Point2d.Origin, new Vector2d(0, 0.25), new[] { 0.25, -0.25 }), new HatchLine(Math.PI / 2, Point2d.Origin, new Vector2d(0, 0.25), new[] { 0.25, -0.25 }));
+    }
+  }
+}

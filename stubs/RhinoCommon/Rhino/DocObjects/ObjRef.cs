@@ -1,0 +1,42 @@
+// Stand-in for the host's reference to a document object (or a piece of it).
+using System;
+using Rhino.Geometry;
+
+namespace Rhino.DocObjects
+{
+  public class ObjRef : IDisposable
+  {
+    readonly RhinoObject m_object;
+    readonly Guid m_id;
+    readonly RhinoDoc m_doc;
+
+    public ObjRef(RhinoObject rhinoObject) { m_object = rhinoObject; m_id = rhinoObject?.Id ?? Guid.Empty; m_doc = rhinoObject?.Document; }
+    public ObjRef(Guid id) : this(RhinoDoc.ActiveDoc, id) { }
+    public ObjRef(RhinoDoc doc, Guid id) { m_doc = doc; m_id = id; m_object = doc?.Objects.FindId(id); }
+    internal ObjRef(RhinoObject rhinoObject, Point3d selectionPoint) : this(rhinoObject) { m_point = selectionPoint; }
+    internal ObjRef(RhinoObject rhinoObject, ComponentIndex index, GeometryBase piece) : this(rhinoObject) { m_component = index; m_piece = piece; }
+
+    readonly Point3d m_point = Point3d.Unset;
+    readonly ComponentIndex m_component = ComponentIndex.Unset;
+    readonly GeometryBase m_piece;
+
+    public Guid ObjectId => m_id;
+    public RhinoDoc Document => m_doc;
+    public uint RuntimeSerialNumber => m_object?.RuntimeSerialNumber ?? 0;
+    public RhinoObject Object() { return m_object; }
+    public ComponentIndex GeometryComponentIndex => m_component;
+    public ObjectType GeometryType => Geometry()?.ObjectType ?? ObjectType.None;
+    public Point3d SelectionPoint() { return m_point; }
+
+    public GeometryBase Geometry() { return m_piece ?? m_object?.Geometry; }
+    public Curve Curve() { return Geometry() as Curve; }
+    public Point Point() { return Geometry() as Point; }
+    public PointCloud PointCloud() { return Geometry() as PointCloud; }
+    public TextDot TextDot() { return Geometry() as TextDot; }
+    public Mesh Mesh() { return Geometry() as Mesh; }
+    public Brep Brep() { return (m_object?.Geometry as Brep) ?? (Geometry() as Brep); }
+
+    public void Dispose() { }
+    public override string ToString() { return m_id.ToString(); }
+  }
+}

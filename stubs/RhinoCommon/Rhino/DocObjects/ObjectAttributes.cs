@@ -1,0 +1,133 @@
+// Stand-in for the host's object attributes: name, layer, colour, mode, user strings.
+using System;
+using System.Collections.Generic;
+using System.Collections.Specialized;
+using System.Drawing;
+
+namespace Rhino.DocObjects
+{
+  public class ObjectAttributes : Runtime.CommonObject
+  {
+    Dictionary<string, string> m_user_strings = new Dictionary<string, string>();
+    List<int> m_groups = new List<int>();
+
+    public ObjectAttributes() { Visible = true; ObjectColor = Color.Black; PlotWeight = 0; WireDensity = 1; }
+
+    public Guid ObjectId { get; internal set; }
+    public string Name { get; set; }
+    public int LayerIndex { get; set; }
+    public Color ObjectColor { get; set; }
+    public ObjectColorSource ColorSource { get; set; }
+    public ObjectMode Mode { get; set; }
+    public bool Visible { get; set; }
+    public int DisplayOrder { get; set; }
+    public int LinetypeIndex { get; set; } = -1;
+    public int MaterialIndex { get; set; } = -1;
+    public double PlotWeight { get; set; }
+    public int WireDensity { get; set; }
+    public Guid ViewportId { get; set; }
+    public ActiveSpace Space { get; set; } = ActiveSpace.ModelSpace;
+    internal System.Collections.Generic.HashSet<Guid> m_active_in_viewports;
+    /// <summary>Makes the object shown only in the listed viewports.</summary>
+    public void AddActiveInViewportOverride(Guid viewportId) { (m_active_in_viewports ?? (m_active_in_viewports = new HashSet<Guid>())).Add(viewportId); }
+    public bool HasActiveInViewportOverride(Guid viewportId) { return m_active_in_viewports != null && m_active_in_viewports.Contains(viewportId); }
+    /// <summary>Removes the viewport's "active in viewport" override; true when there was one.</summary>
+    public bool RemoveActiveInViewportOverride(Guid viewportId, bool redraw)
+    {
+      return m_active_in_viewports != null && m_active_in_viewports.Remove(viewportId);
+    }
+    public string Url { get; set; }
+    public ObjectLinetypeSource LinetypeSource { get; set; }
+    public double LinetypePatternScale { get; set; } = 1.0;
+    public ObjectPlotWeightSource PlotWeightSource { get; set; }
+    public ObjectPlotColorSource PlotColorSource { get; set; }
+    public Color PlotColor { get; set; } = Color.Black;
+    public ObjectMaterialSource MaterialSource { get; set; }
+    public bool CastsShadows { get; set; } = true;
+    public bool ReceivesShadows { get; set; } = true;
+    public ObjectDecoration ObjectDecoration { get; set; }
+    public ObjectSectionAttributesSource SectionAttributesSource { get; set; }
+    public int SectionStyleIndex { get; set; } = -1;
+    public Color HatchBackgroundFillColor { get; set; } = Color.Empty;
+    public Color HatchBackgroundFillPrintColor { get; set; } = Color.Empty;
+    public bool HatchBoundaryVisible { get; set; }
+    public Color HatchBoundaryColor { get; set; } = Color.Black;
+    public Color HatchBoundaryPlotColor { get; set; } = Color.Black;
+    public ObjectColorSource HatchBoundaryColorSource { get; set; }
+    public ObjectPlotColorSource HatchBoundaryPlotColorSource { get; set; }
+    public double HatchBoundaryPlotWeightMillimeters { get; set; }
+    public ObjectPlotWeightSource HatchBoundaryPlotWeightSource { get; set; }
+
+    Linetype m_custom_linetype;
+    /// <summary>A linetype kept with the object instead of one from the document table.</summary>
+    public Linetype GetCustomLinetype() { return m_custom_linetype?.Duplicate(); }
+    public void SetCustomLinetype(Linetype linetype) { m_custom_linetype = linetype?.Duplicate(); }
+    public void RemoveCustomLinetype() { m_custom_linetype = null; }
+    SectionStyle m_custom_section_style;
+    public SectionStyle GetCustomSectionStyle() { return m_custom_section_style?.Duplicate(); }
+    public void SetCustomSectionStyle(SectionStyle sectionStyle) { m_custom_section_style = sectionStyle?.Duplicate(); }
+    public void RemoveCustomSectionStyle() { m_custom_section_style = null; }
+
+    Dictionary<Guid, Guid> m_display_mode_overrides;
+    /// <summary>The display mode id used for the object in the viewport (Guid.Empty for every viewport).</summary>
+    public bool SetDisplayModeOverride(Display.DisplayModeDescription mode) { return SetDisplayModeOverride(mode, Guid.Empty); }
+    public bool SetDisplayModeOverride(Display.DisplayModeDescription mode, Guid rhinoViewportId)
+    {
+      if (mode == null) return false;
+      (m_display_mode_overrides ?? (m_display_mode_overrides = new Dictionary<Guid, Guid>()))[rhinoViewportId] = mode.Id;
+      return true;
+    }
+    public Guid GetDisplayModeOverride(Guid viewportId)
+    {
+      if (m_display_mode_overrides == null) return Guid.Empty;
+      if (m_display_mode_overrides.TryGetValue(viewportId, out var id) || m_display_mode_overrides.TryGetValue(Guid.Empty, out id)) return id;
+      return Guid.Empty;
+    }
+    public bool HasDisplayModeOverride(Guid viewportId) { return GetDisplayModeOverride(viewportId) != Guid.Empty; }
+    public void RemoveDisplayModeOverride() { m_display_mode_overrides = null; }
+    public void RemoveDisplayModeOverride(Guid rhinoViewportId) { m_display_mode_overrides?.Remove(rhinoViewportId); }
+
+    public Geometry.MeshingParameters CustomMeshingParameters { get; private set; }
+    public bool SetCustomMeshingParameters(Geometry.MeshingParameters mp) { CustomMeshingParameters = mp; return true; }
+    public void DisableCustomMeshingParameters() { CustomMeshingParameters = null; }
+
+    public bool SetUserStrings(NameValueCollection strings, bool append)
+    {
+      if (!append) m_user_strings.Clear();
+      if (strings != null) foreach (string k in strings.AllKeys) SetUserString(k, strings[k]);
+      return true;
+    }
+    public bool IsInstanceDefinitionObject => Mode == ObjectMode.InstanceDefinitionObject;
+
+    public int GroupCount => m_groups.Count;
+    public int[] GetGroupList() { return m_groups.Count == 0 ? null : m_groups.ToArray(); }
+    public void AddToGroup(int groupIndex) { if (!m_groups.Contains(groupIndex)) m_groups.Add(groupIndex); }
+    public void RemoveFromGroup(int groupIndex) { m_groups.Remove(groupIndex); }
+    public void RemoveFromAllGroups() { m_groups.Clear(); }
+
+    public bool SetUserString(string key, string value)
+    {
+      if (value == null) m_user_strings.Remove(key); else m_user_strings[key] = value;
+      return true;
+    }
+    public string GetUserString(string key) { m_user_strings.TryGetValue(key, out var v); return v; }
+    public int UserStringCount => m_user_strings.Count;
+    public NameValueCollection GetUserStrings()
+    {
+      var c = new NameValueCollection();
+      foreach (var kv in m_user_strings) c.Add(kv.Key, kv.Value);
+      return c;
+    }
+    public bool DeleteUserString(string key) { return m_user_strings.Remove(key); }
+    public void DeleteAllUserStrings() { m_user_strings.Clear(); }
+
+    public ObjectAttributes Duplicate()
+    {
+      var a = (ObjectAttributes)MemberwiseClone();
+      a.m_user_strings = new Dictionary<string, string>(m_user_strings);
+      a.m_groups = new List<int>(m_groups);
+      if (m_active_in_viewports != null) a.m_active_in_viewports = new HashSet<Guid>(m_active_in_viewports);
+      return a;
+    }
+  }
+}

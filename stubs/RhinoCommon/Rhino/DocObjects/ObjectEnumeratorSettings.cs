@@ -1,0 +1,50 @@
+// Stand-in for the host's object enumeration filter.
+using System;
+
+namespace Rhino.DocObjects
+{
+  public class ObjectEnumeratorSettings
+  {
+    public bool NormalObjects { get; set; } = true;
+    public bool LockedObjects { get; set; } = true;
+    public bool HiddenObjects { get; set; }
+    public bool DeletedObjects { get; set; }
+    public bool ActiveObjects { get; set; } = true;
+    public bool ReferenceObjects { get; set; } = true;
+    public bool IncludeLights { get; set; }
+    public bool IncludeGrips { get; set; }
+    public bool IncludePhantoms { get; set; }
+    public bool IdefObjects { get; set; }
+    public bool SelectedObjectsFilter { get; set; }
+    public bool VisibleFilter { get; set; }
+    public ObjectType ObjectTypeFilter { get; set; } = ObjectType.AnyObject;
+    public string NameFilter { get; set; }
+    public int LayerIndexFilter { get; set; } = -1;
+    public Type ClassTypeFilter { get; set; }
+    public ActiveSpace SpaceFilter { get; set; } = ActiveSpace.None;
+
+    internal bool Accepts(RhinoObject obj)
+    {
+      if (obj.IsDeleted && !DeletedObjects) return false;
+      if (obj.IsHidden && !HiddenObjects) return false;
+      if (obj.IsLocked && !LockedObjects) return false;
+      if (obj.IsNormal && !obj.IsDeleted && !NormalObjects) return false;
+      if (obj.IsInstanceDefinitionGeometry && !IdefObjects) return false;
+      if (ObjectTypeFilter != ObjectType.AnyObject && (obj.ObjectType & ObjectTypeFilter) == 0) return false;
+      if (SelectedObjectsFilter && obj.IsSelected(false) == 0) return false;
+      if (VisibleFilter && !obj.Visible) return false;
+      if (NameFilter != null && !Like(obj.Name, NameFilter)) return false;
+      if (LayerIndexFilter >= 0 && obj.Attributes.LayerIndex != LayerIndexFilter) return false;
+      if (ClassTypeFilter != null && !ClassTypeFilter.IsInstanceOfType(obj)) return false;
+      if (SpaceFilter != ActiveSpace.None && obj.Attributes.Space != SpaceFilter) return false;
+      return true;
+    }
+
+    static bool Like(string value, string pattern)
+    {
+      if (value == null) return false;
+      var regex = "^" + System.Text.RegularExpressions.Regex.Escape(pattern).Replace("\\*", ".*").Replace("\\?", ".") + "$";
+      return System.Text.RegularExpressions.Regex.IsMatch(value, regex, System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+    }
+  }
+}

@@ -1,0 +1,10 @@
+// Stand-in for the host's object plot weight sources.
+namespace Rhino.DocObjects
+{
+  public enum ObjectPlotWeightSource
+  {
+    PlotWeightFromLayer = 0,
+    PlotWeightFromObject = 1,
+    PlotWeightFromParent = 3
+  }
+}

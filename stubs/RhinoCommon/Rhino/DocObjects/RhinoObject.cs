@@ -1,0 +1,155 @@
+// Stand-in for the host's document object: geometry, attributes and selection state, kept in memory.
+using System;
+using System.Collections.Generic;
+using Rhino.Geometry;
+
+namespace Rhino.DocObjects
+{
+  public class RhinoObject : ModelComponent
+  {
+    static uint s_next_serial = 1;
+    static readonly Dictionary<uint, RhinoObject> s_by_serial = new Dictionary<uint, RhinoObject>();
+
+    internal GeometryBase m_geometry;
+    internal ObjectAttributes m_attributes;
+    internal int m_selected; // 0 = not, 1 = selected, 2 = selected persistently
+
+    internal RhinoObject() { RuntimeSerialNumber = s_next_serial++; s_by_serial[RuntimeSerialNumber] = this; }
+
+    /// <summary>The document object of the geometry's kind.</summary>
+    internal static RhinoObject Create(GeometryBase geometry)
+    {
+      RhinoObject obj;
+      if (geometry is Point) obj = new PointObject();
+      else if (geometry is PointCloud) obj = new PointCloudObject();
+      else if (geometry is Curve) obj = new CurveObject();
+      else if (geometry is Brep) obj = new BrepObject();
+      else if (geometry is TextDot) obj = new TextDotObject();
+      else if (geometry is Mesh) obj = new MeshObject();
+      else if (geometry is InstanceReferenceGeometry) obj = new InstanceObject();
+      else obj = CreateMore(geometry) ?? new RhinoObject();
+      obj.m_geometry = geometry;
+      return obj;
+    }
+    /// <summary>Kinds of objects added by other stand-in files: each registers its factory here.</summary>
+    internal static readonly List<Func<GeometryBase, RhinoObject>> ObjectFactories = new List<Func<GeometryBase, RhinoObject>>();
+    static RhinoObject CreateMore(GeometryBase geometry)
+    {
+      foreach (var f in ObjectFactories) { var o = f(geometry); if (o != null) return o; }
+      return null;
+    }
+
+    public static RhinoObject FromRuntimeSerialNumber(uint serialNumber)
+    {
+      s_by_serial.TryGetValue(serialNumber, out var obj);
+      return obj;
+    }
+
+    public uint RuntimeSerialNumber { get; }
+    public override ModelComponentType ComponentType => ModelComponentType.ModelGeometry;
+    public GeometryBase Geometry => m_geometry;
+    public ObjectAttributes Attributes
+    {
+      get { return m_attributes; }
+      set { m_attributes = value; }
+    }
+    public virtual ObjectType ObjectType => m_geometry?.ObjectType ?? ObjectType.None;
+    public override string Name { get { return m_attributes?.Name; } set { if (m_attributes != null) m_attributes.Name = value; } }
+    public override bool IsHidden => m_attributes != null && m_attributes.Mode == ObjectMode.Hidden;
+    public override bool IsLocked => m_attributes != null && m_attributes.Mode == ObjectMode.Locked;
+    public bool IsNormal => m_attributes == null || m_attributes.Mode == ObjectMode.Normal;
+    public bool Visible
+    {
+      get
+      {
+        if (IsDeleted || IsHidden || m_attributes == null || !m_attributes.Visible) return false;
+        var layer = Document?.Layers.FindIndex(m_attributes.LayerIndex);
+        return layer == null || layer.IsVisible;
+      }
+    }
+    public bool IsInstanceDefinitionGeometry => m_attributes != null && m_attributes.Mode == ObjectMode.InstanceDefinitionObject;
+    public bool IsSolid => (m_geometry as Brep)?.IsSolid ?? false;
+    public virtual string ShortDescription(bool plural) { return plural ? ObjectType + " objects" : ObjectType + " object"; }
+
+    /// <summary>0 = not selected, 1 = selected, 2 = selected persistently.</summary>
+    public int IsSelected(bool checkSubObjects) { return m_selected; }
+    public bool IsSelectable() { return IsSelectable(false, false, false, false); }
+    public bool IsSelectable(bool ignoreSelectionState, bool ignoreGripsState, bool ignoreLayerLocking, bool ignoreLayerVisibility)
+    {
+      if (IsDeleted || IsHidden || IsLocked) return false;
+      if (!ignoreSelectionState && m_selected != 0) return false;
+      if (!ignoreLayerVisibility && !Visible) return false;
+      if (!ignoreLayerLocking)
+      {
+        var layer = Document?.Layers.FindIndex(m_attributes.LayerIndex);
+        if (layer != null && layer.IsLocked) return false;
+      }
+      return true;
+    }
+    public int Select(bool on) { return Select(on, true); }
+    public int Select(bool on, bool syncHighlight) { return Select(on, syncHighlight, true, false, false, false); }
+    public int Select(bool on, bool syncHighlight, bool persistentSelect, bool ignoreGripsState, bool ignoreLayerLocking, bool ignoreLayerVisibility)
+    {
+      if (on)
+      {
+        if (IsDeleted || IsHidden || IsLocked) return 0;
+        if (!ignoreLayerVisibility && !Visible) return 0;
+        bool was = m_selected != 0;
+        m_selected = persistentSelect ? 2 : 1;
+        if (!was) Document?.RaiseSelect(this, true);
+        return m_selected;
+      }
+      if (m_selected != 0) { m_selected = 0; Document?.RaiseSelect(this, false); }
+      return 0;
+    }
+    public bool Highlight(bool enable) { return true; }
+
+    readonly HashSet<ComponentIndex> m_selected_subobjects = new HashSet<ComponentIndex>();
+    /// <summary>Selects a piece of the object; 0 when it cannot be, else 1 or 2 (persistent).</summary>
+    public int SelectSubObject(ComponentIndex componentIndex, bool select, bool syncHighlight, bool persistentSelect)
+    {
+      if (IsDeleted || IsHidden || IsLocked || componentIndex.IsUnset()) return 0;
+      if (select) { m_selected_subobjects.Add(componentIndex); return persistentSelect ? 2 : 1; }
+      m_selected_subobjects.Remove(componentIndex);
+      return 0;
+    }
+    public int SelectSubObject(ComponentIndex componentIndex, bool select, bool syncHighlight) { return SelectSubObject(componentIndex, select, syncHighlight, true); }
+    public bool IsSubObjectSelected(ComponentIndex componentIndex) { return m_selected_subobjects.Contains(componentIndex); }
+    public ComponentIndex[] GetSelectedSubObjects() { return m_selected_subobjects.Count == 0 ? null : new List<ComponentIndex>(m_selected_subobjects).ToArray(); }
+    public int UnselectAllSubObjects() { int n = m_selected_subobjects.Count; m_selected_subobjects.Clear(); return n; }
+
+    readonly HashSet<Guid> m_analysis_modes = new HashSet<Guid>();
+    public bool InVisualAnalysisMode() { return m_analysis_modes.Count > 0; }
+    public bool InVisualAnalysisMode(Display.VisualAnalysisMode mode) { return mode != null && m_analysis_modes.Contains(mode.Id); }
+    public bool EnableVisualAnalysisMode(Display.VisualAnalysisMode mode, bool enable)
+    {
+      if (mode == null || !mode.ObjectSupportsAnalysisMode(this)) return false;
+      if (enable) m_analysis_modes.Add(mode.Id); else m_analysis_modes.Remove(mode.Id);
+      return true;
+    }
+    public Display.VisualAnalysisMode[] GetActiveVisualAnalysisModes()
+    {
+      var list = new List<Display.VisualAnalysisMode>();
+      foreach (var id in m_analysis_modes) { var m = Display.VisualAnalysisMode.Find(id); if (m != null) list.Add(m); }
+      return list.ToArray();
+    }
+
+    internal string m_hide_group;
+    /// <summary>The name of the group the object was hidden with, or null.</summary>
+    public string HideGroupName => IsHidden ? m_hide_group : null;
+    public void RemoveHideGroup() { m_hide_group = null; }
+    public bool IsHighlighted(bool checkSubObjects) { return m_selected != 0; }
+
+    public bool CommitChanges()
+    {
+      if (Document == null) return false;
+      Document.Objects.ModifyAttributes(this, m_attributes, true);
+      return true;
+    }
+
+    public virtual GeometryBase DuplicateGeometry() { return m_geometry?.Duplicate(); }
+    public BoundingBox GetBoundingBox() { return m_geometry?.GetBoundingBox(true) ?? BoundingBox.Unset; }
+
+    public override string ToString() { return ShortDescription(false) + " " + Id; }
+  }
+}

@@ -1,0 +1,42 @@
+// Stand-in for the host's annotation style table, kept in memory; a new document has a "Default" style.
+using System;
+using System.Linq;
+
+namespace Rhino.DocObjects.Tables
+{
+  public sealed class DimStyleTable : CommonComponentTable<DimensionStyle>
+  {
+    internal DimStyleTable(RhinoDoc doc) : base(doc) { AddComponent(new DimensionStyle { Name = "Default" }); }
+
+    public override ModelComponentType ComponentType => ModelComponentType.DimStyle;
+    public int CurrentIndex { get; private set; }
+    public DimensionStyle Current => FindIndex(CurrentIndex);
+    public bool SetCurrent(int index, bool quiet)
+    {
+      var d = FindIndex(index);
+      if (d == null || d.IsDeleted) return false;
+      CurrentIndex = index;
+      return true;
+    }
+    public int Add(string name) { return Add(name, false); }
+    public int Add(string name, bool reference)
+    {
+      var d = Current?.Duplicate() ?? new DimensionStyle();
+      d.Name = name; d.Id = Guid.NewGuid(); d.ParentId = Guid.Empty; d.ClearAllFieldOverrides();
+      return AddComponent(d);
+    }
+    public int Add(DimensionStyle dimstyle, bool reference) { return dimstyle == null ? -1 : AddComponent(dimstyle.Duplicate()); }
+    public bool Modify(DimensionStyle newSettings, int dimstyleIndex, bool quiet) { return newSettings != null && ReplaceComponent(newSettings.Duplicate(), dimstyleIndex); }
+    public bool Modify(DimensionStyle newSettings, Guid dimstyleId, bool quiet)
+    {
+      var d = FindId(dimstyleId);
+      return d != null && Modify(newSettings, d.Index, quiet);
+    }
+    public override bool Delete(int index, bool quiet) { if (index == CurrentIndex) return false; return base.Delete(index, quiet); }
+    public string GetUnusedStyleName() { return GetUnusedStyleName("Dimension Style"); }
+    public string GetUnusedStyleName(string rootName)
+    {
+      for (int i = 1; ; i++) { var n = i == 1 ? rootName : rootName + " " + i.ToString(System.Globalization.CultureInfo.InvariantCulture); if (FindName(n) == null) return n; }
+    }
+  }
+}

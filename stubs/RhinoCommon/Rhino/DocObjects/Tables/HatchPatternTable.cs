@@ -1,0 +1,32 @@
+// Stand-in for the host's hatch pattern table, kept in memory; a new document has the default patterns.
+using System;
+using System.Linq;
+
+namespace Rhino.DocObjects.Tables
+{
+  public sealed class HatchPatternTable : CommonComponentTable<HatchPattern>
+  {
+    internal HatchPatternTable(RhinoDoc doc) : base(doc)
+    {
+      AddComponent(HatchPattern.Defaults.Solid);
+      AddComponent(HatchPattern.Defaults.Hatch1);
+      AddComponent(HatchPattern.Defaults.Hatch2);
+      AddComponent(HatchPattern.Defaults.Hatch3);
+      AddComponent(HatchPattern.Defaults.HatchDash);
+      AddComponent(HatchPattern.Defaults.Grid);
+      AddComponent(HatchPattern.Defaults.Grid60);
+      AddComponent(HatchPattern.Defaults.Plus);
+      AddComponent(HatchPattern.Defaults.Squares);
+    }
+
+    public override ModelComponentType ComponentType => ModelComponentType.HatchPattern;
+    public int CurrentHatchPatternIndex { get; set; }
+    public int Add(HatchPattern pattern) { return pattern == null ? -1 : AddComponent(pattern.Duplicate()); }
+    public int Find(string name, bool ignoreDeleted)
+    {
+      var h = m_items.FirstOrDefault(x => (!ignoreDeleted || !x.IsDeleted) && string.Equals(x.Name, name, StringComparison.OrdinalIgnoreCase));
+      return h?.Index ?? -1;
+    }
+    public bool Modify(HatchPattern pattern, int hatchPatternIndex, bool quiet) { return pattern != null && ReplaceComponent(pattern.Duplicate(), hatchPatternIndex); }
+  }
+}

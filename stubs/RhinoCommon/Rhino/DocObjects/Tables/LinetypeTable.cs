@@ -1,0 +1,52 @@
+// Stand-in for the host's linetype table, kept in memory; "Continuous" is index -1 and not stored.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace Rhino.DocObjects.Tables
+{
+  public sealed class LinetypeTable : CommonComponentTable<Linetype>
+  {
+    internal LinetypeTable(RhinoDoc doc) : base(doc) { }
+
+    public override ModelComponentType ComponentType => ModelComponentType.LinePattern;
+    public string ContinuousLinetypeName => "Continuous";
+    public int CurrentLinetypeIndex { get; set; } = -1;
+    public Linetype CurrentLinetype => CurrentLinetypeIndex < 0 ? Linetype.Continuous : FindIndex(CurrentLinetypeIndex);
+    public bool SetCurrentLinetypeIndex(int index, bool quiet)
+    {
+      if (index != -1 && (FindIndex(index) == null || FindIndex(index).IsDeleted)) return false;
+      CurrentLinetypeIndex = index;
+      return true;
+    }
+
+    public int Add(Linetype linetype) { return linetype == null ? -1 : AddComponent(linetype.Duplicate()); }
+    public int Add(string name, IEnumerable<double> segmentLengths)
+    {
+      var l = new Linetype { Name = name };
+      l.SetSegments(segmentLengths);
+      return AddComponent(l);
+    }
+    public Linetype Find(string name) { return FindName(name); }
+    public int Find(string name, bool ignoreDeletedLinetypes)
+    {
+      var l = m_items.FirstOrDefault(x => (!ignoreDeletedLinetypes || !x.IsDeleted) && string.Equals(x.Name, name, StringComparison.OrdinalIgnoreCase));
+      return l?.Index ?? -1;
+    }
+    public int Find(Guid id, bool ignoreDeletedLinetypes)
+    {
+      var l = m_items.FirstOrDefault(x => (!ignoreDeletedLinetypes || !x.IsDeleted) && x.Id == id);
+      return l?.Index ?? -1;
+    }
+    public bool Modify(Linetype linetype, int index, bool quiet) { return linetype != null && ReplaceComponent(linetype.Duplicate(), index); }
+    public override bool Delete(int index, bool quiet) { if (index == CurrentLinetypeIndex) return false; return base.Delete(index, quiet); }
+    /// <summary>The linetype index an object uses, following its attributes to its layer.</summary>
+    public int LinetypeIndexForObject(RhinoObject rhinoObject)
+    {
+      var a = rhinoObject?.Attributes;
+      if (a == null) return -1;
+      if (a.LinetypeSource == ObjectLinetypeSource.LinetypeFromObject) return a.LinetypeIndex;
+      return Document?.Layers.FindIndex(a.LayerIndex)?.LinetypeIndex ?? -1;
+    }
+  }
+}

@@ -1,0 +1,290 @@
+// Stand-in for the host's object table: the document's objects, kept in memory in the order added.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Linq;
+using Rhino.Geometry;
+
+namespace Rhino.DocObjects.Tables
+{
+  public class ObjectTable : IEnumerable<RhinoObject>
+  {
+    readonly RhinoDoc m_doc;
+    readonly List<RhinoObject> m_objects = new List<RhinoObject>();
+    internal ObjectTable(RhinoDoc doc) { m_doc = doc; }
+
+    public RhinoDoc Document => m_doc;
+    /// <summary>Objects not deleted.</summary>
+    public int Count => m_objects.Count(o => !o.IsDeleted);
+    public BoundingBox BoundingBox
+    {
+      get
+      {
+        var bb = BoundingBox.Empty;
+        foreach (var o in this) if (o.Visible) bb.Union(o.GetBoundingBox());
+        return bb;
+      }
+    }
+
+    // ---- adding
+    public Guid Add(GeometryBase geometry) { return Add(geometry, null); }
+    public Guid Add(GeometryBase geometry, ObjectAttributes attributes)
+    {
+      if (geometry == null || !geometry.IsValid) return Guid.Empty;
+      var obj = RhinoObject.Create(geometry);
+      return AddRhinoObject(obj, attributes);
+    }
+    internal Guid AddRhinoObject(RhinoObject obj, ObjectAttributes attributes)
+    {
+      var attrs = attributes?.Duplicate() ?? new ObjectAttributes { LayerIndex = m_doc.Layers.CurrentLayerIndex };
+      if (m_doc.Layers.FindIndex(attrs.LayerIndex) == null) attrs.LayerIndex = m_doc.Layers.CurrentLayerIndex;
+      var id = attrs.ObjectId == Guid.Empty || FindId(attrs.ObjectId) != null ? Guid.NewGuid() : attrs.ObjectId;
+      attrs.ObjectId = id;
+      obj.Id = id;
+      obj.m_attributes = attrs;
+      obj.Document = m_doc;
+      obj.m_geometry.IsDocumentControlled = true;
+      m_objects.Add(obj);
+      m_doc.Modified = true;
+      m_doc.RaiseAdd(obj);
+      return id;
+    }
+    public Guid AddPoint(Point3d point) { return Add(new Point(point), null); }
+    public Guid AddPoint(Point3d point, ObjectAttributes attributes) { return Add(new Point(point), attributes); }
+    public Guid AddPoint(double x, double y, double z) { return AddPoint(new Point3d(x, y, z)); }
+    public IEnumerable<Guid> AddPoints(IEnumerable<Point3d> points) { return AddPoints(points, null); }
+    public IEnumerable<Guid> AddPoints(IEnumerable<Point3d> points, ObjectAttributes attributes)
+    {
+      return points.Select(p => AddPoint(p, attributes)).ToList();
+    }
+    public Guid AddPointCloud(PointCloud cloud) { return Add(cloud, null); }
+    public Guid AddPointCloud(PointCloud cloud, ObjectAttributes attributes) { return Add(cloud, attributes); }
+    public Guid AddPointCloud(IEnumerable<Point3d> points) { return Add(new PointCloud(points), null); }
+    public Guid AddPointCloud(IEnumerable<Point3d> points, ObjectAttributes attributes) { return Add(new PointCloud(points), attributes); }
+    /// <summary>A point cloud of xCount by yCount by zCount points spread evenly through the box with the 8 corners.</summary>
+    public Guid AddOrderedPointCloud(int xCount, int yCount, int zCount, Point3d[] boxCorners)
+    {
+      if (boxCorners == null || boxCorners.Length != 8 || xCount < 1 || yCount < 1 || zCount < 1) return Guid.Empty;
+      var c = boxCorners;
+      var cloud = new PointCloud();
+      for (int k = 0; k < zCount; k++)
+        for (int j = 0; j < yCount; j++)
+          for (int i = 0; i < xCount; i++)
+          {
+            double u = xCount == 1 ? 0 : (double)i / (xCount - 1), v = yCount == 1 ? 0 : (double)j / (yCount - 1), w = zCount == 1 ? 0 : (double)k / (zCount - 1);
+            var bottom = Point3d.Interpolate(Point3d.Interpolate(c[0], c[1], u), Point3d.Interpolate(c[3], c[2], u), v);
+            var top = Point3d.Interpolate(Point3d.Interpolate(c[4], c[5], u), Point3d.Interpolate(c[7], c[6], u), v);
+            cloud.Add(Point3d.Interpolate(bottom, top, w));
+          }
+      return Add(cloud, null);
+    }
+    public Guid AddCurve(Curve curve) { return Add(curve, null); }
+    public Guid AddCurve(Curve curve, ObjectAttributes attributes) { return Add(curve, attributes); }
+    public Guid AddLine(Line line) { return Add(new LineCurve(line), null); }
+    public Guid AddLine(Line line, ObjectAttributes attributes) { return Add(new LineCurve(line), attributes); }
+    public Guid AddLine(Point3d from, Point3d to) { return AddLine(new Line(from, to)); }
+    public Guid AddPolyline(IEnumerable<Point3d> points) { return AddPolyline(points, null); }
+    public Guid AddPolyline(IEnumerable<Point3d> points, ObjectAttributes attributes) { return Add(new PolylineCurve(points), attributes); }
+    public Guid AddCircle(Circle circle) { return Add(new ArcCurve(circle), null); }
+    public Guid AddCircle(Circle circle, ObjectAttributes attributes) { return Add(new ArcCurve(circle), attributes); }
+    public Guid AddArc(Arc arc) { return Add(new ArcCurve(arc), null); }
+    public Guid AddArc(Arc arc, ObjectAttributes attributes) { return Add(new ArcCurve(arc), attributes); }
+    public Guid AddInstanceObject(int instanceDefinitionIndex, Transform instanceXform) { return AddInstanceObject(instanceDefinitionIndex, instanceXform, null); }
+    public Guid AddInstanceObject(int instanceDefinitionIndex, Transform instanceXform, ObjectAttributes attributes)
+    {
+      var idef = m_doc.InstanceDefinitions.FindIndex(instanceDefinitionIndex);
+      if (idef == null || idef.IsDeleted) return Guid.Empty;
+      return Add(new InstanceReferenceGeometry(idef.Id, instanceXform), attributes);
+    }
+    public Guid AddBrep(Brep brep) { return Add(brep, null); }
+    public Guid AddBrep(Brep brep, ObjectAttributes attributes) { return Add(brep, attributes); }
+    public Guid AddMesh(Mesh mesh) { return Add(mesh, null); }
+    public Guid AddMesh(Mesh mesh, ObjectAttributes attributes) { return Add(mesh, attributes); }
+    public Guid AddTextDot(TextDot dot) { return Add(dot, null); }
+    public Guid AddTextDot(TextDot dot, ObjectAttributes attributes) { return Add(dot, attributes); }
+    public Guid AddTextDot(string text, Point3d location) { return Add(new TextDot(text, location), null); }
+
+    // ---- finding
+    public RhinoObject FindId(Guid id) { return m_objects.FirstOrDefault(o => o.Id == id && !o.IsDeleted); }
+    public RhinoObject Find(Guid id) { return FindId(id); }
+    public RhinoObject Find(uint runtimeSerialNumber) { return m_objects.FirstOrDefault(o => o.RuntimeSerialNumber == runtimeSerialNumber && !o.IsDeleted); }
+    public GeometryBase FindGeometry(Guid id) { return FindId(id)?.Geometry; }
+    public IEnumerable<RhinoObject> GetObjectList(ObjectType typeFilter)
+    {
+      return GetObjectList(new ObjectEnumeratorSettings { ObjectTypeFilter = typeFilter });
+    }
+    public IEnumerable<RhinoObject> GetObjectList(ObjectEnumeratorSettings settings)
+    {
+      return m_objects.Where(settings.Accepts).ToList();
+    }
+    public IEnumerable<RhinoObject> GetObjectList(Type typeFilter)
+    {
+      return GetObjectList(new ObjectEnumeratorSettings { ClassTypeFilter = typeFilter });
+    }
+    public RhinoObject[] FindByFilter(ObjectEnumeratorSettings filter) { return GetObjectList(filter).ToArray(); }
+    public RhinoObject[] FindByObjectType(ObjectType typeFilter) { return GetObjectList(typeFilter).ToArray(); }
+    public RhinoObject[] FindByUserString(string key, string value, bool caseSensitive)
+    {
+      var cmp = caseSensitive ? StringComparison.Ordinal : StringComparison.OrdinalIgnoreCase;
+      return this.Where(o => string.Equals(o.Attributes.GetUserString(key), value, cmp) || string.Equals(o.Geometry.GetUserString(key), value, cmp)).ToArray();
+    }
+    public IEnumerable<T> GetObjectsByType<T>() where T : RhinoObject { return this.OfType<T>().ToList(); }
+    public IEnumerable<RhinoObject> GetSelectedObjects(bool includeLights, bool includeGrips)
+    {
+      return m_objects.Where(o => !o.IsDeleted && o.IsSelected(false) != 0).ToList();
+    }
+    public bool SelectedObjectsExist(ObjectType objectType, bool checkSubObjects)
+    {
+      return m_objects.Any(o => !o.IsDeleted && o.IsSelected(false) != 0 && (objectType == ObjectType.AnyObject || (o.ObjectType & objectType) != 0));
+    }
+
+    // ---- selecting
+    public bool Select(Guid objectId) { return Select(objectId, true); }
+    public bool Select(Guid objectId, bool select)
+    {
+      var o = FindId(objectId);
+      return o != null && (o.Select(select) != 0) == select;
+    }
+    public bool Select(Guid objectId, bool select, bool syncHighlight) { return Select(objectId, select); }
+    public bool Select(Guid objectId, bool select, bool syncHighlight, bool persistentSelect, bool ignoreGripsState, bool ignoreLayerLocking, bool ignoreLayerVisibility)
+    {
+      var o = FindId(objectId);
+      return o != null && (o.Select(select, syncHighlight, persistentSelect, ignoreGripsState, ignoreLayerLocking, ignoreLayerVisibility) != 0) == select;
+    }
+    public bool Select(ObjRef objref) { return Select(objref.ObjectId, true); }
+    public bool Select(ObjRef objref, bool select) { return Select(objref.ObjectId, select); }
+    public int Select(IEnumerable<Guid> objectIds) { return Select(objectIds, true); }
+    public int Select(IEnumerable<Guid> objectIds, bool select) { return objectIds.Count(id => Select(id, select)); }
+    public int Select(IEnumerable<ObjRef> objRefs) { return Select(objRefs, true); }
+    public int Select(IEnumerable<ObjRef> objRefs, bool select) { return objRefs.Count(r => Select(r.ObjectId, select)); }
+    public int UnselectAll() { return UnselectAll(false); }
+    public int UnselectAll(bool ignorePersistentSelections)
+    {
+      int n = 0;
+      foreach (var o in m_objects)
+        if (!o.IsDeleted && o.m_selected != 0 && !(ignorePersistentSelections && o.m_selected == 2)) { o.Select(false); n++; }
+      if (n > 0) m_doc.RaiseDeselectAll(n);
+      return n;
+    }
+
+    // ---- changing
+    public bool Replace(Guid objectId, GeometryBase geometry)
+    {
+      var old = FindId(objectId);
+      if (old == null || geometry == null) return false;
+      var obj = RhinoObject.Create(geometry.IsDocumentControlled ? geometry.Duplicate() : geometry);
+      obj.Id = old.Id; obj.m_attributes = old.m_attributes; obj.Document = m_doc; obj.m_selected = old.m_selected;
+      obj.m_geometry.IsDocumentControlled = true;
+      int i = m_objects.IndexOf(old);
+      old.IsDeleted = true;
+      m_objects.Insert(i + 1, obj);
+      m_objects.RemoveAt(i);
+      m_doc.Modified = true;
+      m_doc.RaiseReplace(old, obj);
+      return true;
+    }
+    public bool Replace(ObjRef objref, GeometryBase geometry) { return objref != null && Replace(objref.ObjectId, geometry); }
+    public bool Replace(ObjRef objref, Point3d point) { return Replace(objref, new Point(point)); }
+    public bool Replace(Guid objectId, Point3d point) { return Replace(objectId, new Point(point)); }
+    public bool Replace(ObjRef objref, Line line) { return Replace(objref, new LineCurve(line)); }
+    public bool Replace(Guid objectId, Polyline polyline) { return Replace(objectId, new PolylineCurve(polyline)); }
+    public bool Replace(Guid objectId, Line line) { return Replace(objectId, new LineCurve(line)); }
+    public bool Replace(ObjRef objref, Polyline polyline) { return Replace(objref, new PolylineCurve(polyline)); }
+    public bool Replace(ObjRef objref, Circle circle) { return Replace(objref, new ArcCurve(circle)); }
+    public bool Replace(ObjRef objref, Arc arc) { return Replace(objref, new ArcCurve(arc)); }
+
+    public bool ModifyAttributes(Guid objectId, ObjectAttributes newAttributes, bool quiet)
+    {
+      var o = FindId(objectId);
+      return o != null && ModifyAttributes(o, newAttributes, quiet);
+    }
+    public bool ModifyAttributes(ObjRef objref, ObjectAttributes newAttributes, bool quiet) { return objref != null && ModifyAttributes(objref.ObjectId, newAttributes, quiet); }
+    public bool ModifyAttributes(RhinoObject obj, ObjectAttributes newAttributes, bool quiet)
+    {
+      if (obj == null || newAttributes == null) return false;
+      var old = obj.m_attributes;
+      var attrs = newAttributes.Duplicate();
+      attrs.ObjectId = obj.Id;
+      obj.m_attributes = attrs;
+      if (!obj.Visible || obj.IsLocked) obj.m_selected = 0;
+      m_doc.Modified = true;
+      m_doc.RaiseModifyAttributes(obj, old, attrs);
+      return true;
+    }
+
+    public bool Delete(Guid objectId, bool quiet)
+    {
+      var o = FindId(objectId);
+      return o != null && Delete(o, quiet);
+    }
+    public bool Delete(ObjRef objref, bool quiet) { return objref != null && Delete(objref.ObjectId, quiet); }
+    public bool Delete(RhinoObject obj, bool quiet) { return Delete(obj, quiet, false); }
+    public bool Delete(RhinoObject obj, bool quiet, bool ignoreModes)
+    {
+      if (obj == null || obj.IsDeleted || obj.Document != m_doc) return false;
+      if (!ignoreModes && obj.IsLocked) return false;
+      obj.m_selected = 0;
+      obj.IsDeleted = true;
+      m_doc.Modified = true;
+      m_doc.RaiseDelete(obj);
+      return true;
+    }
+    public int Delete(IEnumerable<Guid> objectIds, bool quiet) { return objectIds.ToList().Count(id => Delete(id, quiet)); }
+    public bool Undelete(RhinoObject rhinoObject)
+    {
+      if (rhinoObject == null || !rhinoObject.IsDeleted) return false;
+      rhinoObject.IsDeleted = false;
+      if (!m_objects.Contains(rhinoObject)) m_objects.Add(rhinoObject);
+      return true;
+    }
+    public bool Purge(RhinoObject rhinoObject) { return rhinoObject != null && m_objects.Remove(rhinoObject); }
+
+    public bool Show(Guid objectId, bool ignoreLayerMode) { return SetMode(FindWithDeleted(objectId), ObjectMode.Hidden, ObjectMode.Normal); }
+    public bool Show(ObjRef objref, bool ignoreLayerMode) { return objref != null && Show(objref.ObjectId, ignoreLayerMode); }
+    public bool Show(RhinoObject obj, bool ignoreLayerMode) { return obj != null && Show(obj.Id, ignoreLayerMode); }
+    public bool Hide(Guid objectId, bool ignoreLayerMode) { return SetMode(FindId(objectId), null, ObjectMode.Hidden); }
+    /// <summary>Hides the object and tags it with the hide group's name.</summary>
+    public bool Hide(Guid objectId, bool ignoreLayerMode, string hideGroupName)
+    {
+      var o = FindId(objectId);
+      if (o == null || !Hide(objectId, ignoreLayerMode)) return false;
+      o.m_hide_group = hideGroupName;
+      return true;
+    }
+    public bool Hide(ObjRef objref, bool ignoreLayerMode) { return objref != null && Hide(objref.ObjectId, ignoreLayerMode); }
+    public bool Hide(RhinoObject obj, bool ignoreLayerMode) { return obj != null && Hide(obj.Id, ignoreLayerMode); }
+    public bool Lock(Guid objectId, bool ignoreLayerMode) { return SetMode(FindId(objectId), null, ObjectMode.Locked); }
+    public bool Lock(ObjRef objref, bool ignoreLayerMode) { return objref != null && Lock(objref.ObjectId, ignoreLayerMode); }
+    public bool Lock(RhinoObject obj, bool ignoreLayerMode) { return obj != null && Lock(obj.Id, ignoreLayerMode); }
+    public bool Unlock(Guid objectId, bool ignoreLayerMode) { return SetMode(FindId(objectId), ObjectMode.Locked, ObjectMode.Normal); }
+    public bool Unlock(ObjRef objref, bool ignoreLayerMode) { return objref != null && Unlock(objref.ObjectId, ignoreLayerMode); }
+    public bool Unlock(RhinoObject obj, bool ignoreLayerMode) { return obj != null && Unlock(obj.Id, ignoreLayerMode); }
+    RhinoObject FindWithDeleted(Guid id) { return m_objects.FirstOrDefault(o => o.Id == id && !o.IsDeleted); }
+    bool SetMode(RhinoObject obj, ObjectMode? from, ObjectMode to)
+    {
+      if (obj == null) return false;
+      if (from.HasValue && obj.Attributes.Mode != from.Value) return false;
+      if (obj.Attributes.Mode == to) return false;
+      var attrs = obj.Attributes.Duplicate();
+      attrs.Mode = to;
+      return ModifyAttributes(obj, attrs, true);
+    }
+
+    public Guid Transform(Guid objectId, Transform xform, bool deleteOriginal)
+    {
+      var o = FindId(objectId);
+      if (o == null || !xform.IsValid) return Guid.Empty;
+      var g = o.Geometry.Duplicate();
+      if (!g.Transform(xform)) return Guid.Empty;
+      if (deleteOriginal) return Replace(objectId, g) ? objectId : Guid.Empty;
+      var attrs = o.Attributes.Duplicate(); attrs.ObjectId = Guid.Empty;
+      return Add(g, attrs);
+    }
+    public Guid Transform(ObjRef objref, Transform xform, bool deleteOriginal) { return objref == null ? Guid.Empty : Transform(objref.ObjectId, xform, deleteOriginal); }
+    public Guid Transform(RhinoObject obj, Transform xform, bool deleteOriginal) { return obj == null ? Guid.Empty : Transform(obj.Id, xform, deleteOriginal); }
+    public Guid Duplicate(Guid objectId) { return Transform(objectId, Geometry.Transform.Identity, false); }
+
+    public IEnumerator<RhinoObject> GetEnumerator() { return m_objects.Where(o => !o.IsDeleted).ToList().GetEnumerator(); }
+    IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
+  }
+}

@@ -1,0 +1,14 @@
+// Stand-in for the host's section style table, kept in memory.
+namespace Rhino.DocObjects.Tables
+{
+  public sealed class SectionStyleTable : CommonComponentTable<SectionStyle>
+  {
+    internal SectionStyleTable(RhinoDoc doc) : base(doc) { }
+
+    public override ModelComponentType ComponentType => ModelComponentType.SectionStyle;
+    public int Add(SectionStyle sectionStyle) { return sectionStyle == null ? -1 : AddComponent(sectionStyle.Duplicate()); }
+    public int Add(SectionStyle sectionStyle, bool reference) { return Add(sectionStyle); }
+    public bool Modify(SectionStyle newSettings, int index, bool quiet) { return newSettings != null && ReplaceComponent(newSettings.Duplicate(), index); }
+    public bool Modify(SectionStyle newSettings, System.Guid id, bool quiet) { var s = FindId(id); return s != null && Modify(newSettings, s.Index, quiet); }
+  }
+}

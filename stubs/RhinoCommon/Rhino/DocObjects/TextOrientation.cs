@@ -1,0 +1,9 @@
+// Stand-in for the host's text orientations.
+namespace Rhino.DocObjects
+{
+  public enum TextOrientation
+  {
+    InPlane = 0,
+    InView = 1
+  }
+}

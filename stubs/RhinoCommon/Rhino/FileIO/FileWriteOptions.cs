@@ -1,0 +1,13 @@
+// Stand-in for the CAD host's options for writing a file.
+namespace Rhino.FileIO
+{
+  public class FileWriteOptions
+  {
+    public bool WriteSelectedObjectsOnly { get; set; }
+    public bool SuppressDialogBoxes { get; set; }
+    public bool IncludeRenderMeshes { get; set; } = true;
+    public bool IncludeHistory { get; set; } = true;
+    public bool IncludePreviewImage { get; set; } = true;
+    public int FileVersion { get; set; } = 8;
+  }
+}

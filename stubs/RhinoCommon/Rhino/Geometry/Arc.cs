@@ -1,0 +1,58 @@
+// Stand-in for the host's circular arc value type: real arithmetic.
+using System;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public struct Arc
+  {
+    Plane m_plane;
+    double m_radius;
+    Interval m_angle;
+    public Arc(Circle circle, double angleRadians) : this(circle, new Interval(0, angleRadians)) { }
+    public Arc(Circle circle, Interval angleIntervalRadians) { m_plane = circle.Plane; m_radius = circle.Radius; m_angle = angleIntervalRadians; }
+    public Arc(Plane plane, double radius, double angleRadians) { m_plane = plane; m_radius = radius; m_angle = new Interval(0, angleRadians); }
+    public Arc(Point3d startPoint, Point3d pointOnInterior, Point3d endPoint)
+    {
+      var c = new Circle(startPoint, pointOnInterior, endPoint);
+      m_radius = c.Radius;
+      var x = startPoint - c.Center;
+      m_plane = new Plane(c.Center, x, Vector3d.CrossProduct(c.Plane.ZAxis, x));
+      var circle = new Circle(m_plane, m_radius);
+      circle.ClosestParameter(pointOnInterior, out double tm);
+      circle.ClosestParameter(endPoint, out double te);
+      if (tm > te)
+      {
+        m_plane = new Plane(c.Center, x, -Vector3d.CrossProduct(c.Plane.ZAxis, x));
+        circle = new Circle(m_plane, m_radius);
+        circle.ClosestParameter(endPoint, out te);
+      }
+      m_angle = new Interval(0, te);
+    }
+    public Plane Plane { get { return m_plane; } set { m_plane = value; } }
+    public double Radius { get { return m_radius; } set { m_radius = value; } }
+    public Point3d Center { get { return m_plane.Origin; } set { m_plane.Origin = value; } }
+    public Interval AngleDomain { get { return m_angle; } set { m_angle = value; } }
+    public double Angle { get { return m_angle.Length; } set { m_angle = new Interval(m_angle.T0, m_angle.T0 + value); } }
+    public double AngleDegrees { get { return RhinoMath.ToDegrees(Angle); } set { Angle = RhinoMath.ToRadians(value); } }
+    public double StartAngle => m_angle.T0;
+    public double EndAngle => m_angle.T1;
+    public double Length => Math.Abs(Angle * m_radius);
+    public bool IsValid => m_plane.IsValid && m_radius > 0 && m_angle.Length != 0;
+    public bool IsCircle => Math.Abs(Math.Abs(Angle) - 2 * Math.PI) <= RhinoMath.ZeroTolerance;
+    public Point3d StartPoint => PointAt(m_angle.T0);
+    public Point3d MidPoint => PointAt(m_angle.Mid);
+    public Point3d EndPoint => PointAt(m_angle.T1);
+    public Point3d PointAt(double t) { return m_plane.PointAt(m_radius * Math.Cos(t), m_radius * Math.Sin(t)); }
+    public Vector3d TangentAt(double t) { var v = -Math.Sin(t) * m_plane.XAxis + Math.Cos(t) * m_plane.YAxis; v.Unitize(); return v; }
+    public bool Transform(Transform xform) { var c = new Circle(m_plane, m_radius); c.Transform(xform); m_plane = c.Plane; m_radius = c.Radius; return true; }
+    public void Reverse() { m_plane.Flip(); m_angle = new Interval(0.5 * Math.PI - m_angle.T1, 0.5 * Math.PI - m_angle.T0); }
+    public BoundingBox BoundingBox()
+    {
+      var bb = Geometry.BoundingBox.Empty;
+      for (int i = 0; i <= 64; i++) bb.Union(PointAt(m_angle.ParameterAt(i / 64.0)));
+      return bb;
+    }
+    public NurbsCurve ToNurbsCurve() { return NurbsCurve.CreateFromArc(this); }
+  }
+}

@@ -1,0 +1,123 @@
+// Stand-in for the host's boundary representation: it holds planar polygon faces (outer loops) and
+// answers areas, volumes, edges and bounding boxes from them; trimmed free-form solids are not modelled.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public class Brep : GeometryBase
+  {
+    internal List<List<Point3d>> m_faces = new List<List<Point3d>>();
+
+    public Brep() { }
+    internal Brep(IEnumerable<IEnumerable<Point3d>> faces) { foreach (var f in faces) m_faces.Add(f.ToList()); }
+
+    public override DocObjects.ObjectType ObjectType => DocObjects.ObjectType.Brep;
+    public override bool IsValid => base.IsValid && m_faces.Count > 0 && m_faces.All(f => f.Count >= 3);
+    public override bool HasBrepForm => true;
+
+    internal IEnumerable<Line> EdgeLines()
+    {
+      var seen = new List<Line>();
+      foreach (var f in m_faces)
+        for (int i = 0; i < f.Count; i++)
+        {
+          var l = new Line(f[i], f[(i + 1) % f.Count]);
+          if (!seen.Any(s => (s.From.EpsilonEquals(l.From, 1e-9) && s.To.EpsilonEquals(l.To, 1e-9)) || (s.From.EpsilonEquals(l.To, 1e-9) && s.To.EpsilonEquals(l.From, 1e-9))))
+            seen.Add(l);
+        }
+      return seen;
+    }
+    int EdgeUseCount(Line l)
+    {
+      int n = 0;
+      foreach (var f in m_faces)
+        for (int i = 0; i < f.Count; i++)
+        {
+          var a = f[i]; var b = f[(i + 1) % f.Count];
+          if ((a.EpsilonEquals(l.From, 1e-9) && b.EpsilonEquals(l.To, 1e-9)) || (a.EpsilonEquals(l.To, 1e-9) && b.EpsilonEquals(l.From, 1e-9))) n++;
+        }
+      return n;
+    }
+
+    /// <summary>Closed when every edge is shared by two faces.</summary>
+    public bool IsSolid => m_faces.Count > 0 && EdgeLines().All(e => EdgeUseCount(e) == 2);
+    public bool IsManifold => EdgeLines().All(e => EdgeUseCount(e) <= 2);
+    public bool IsSurface => m_faces.Count == 1;
+    public int FaceCount => m_faces.Count;
+
+    public Curve[] DuplicateEdgeCurves() { return EdgeLines().Select(l => (Curve)new LineCurve(l)).ToArray(); }
+    public Curve[] DuplicateEdgeCurves(bool nakedOnly)
+    {
+      return EdgeLines().Where(l => !nakedOnly || EdgeUseCount(l) == 1).Select(l => (Curve)new LineCurve(l)).ToArray();
+    }
+    public Curve[] DuplicateNakedEdgeCurves(bool outer, bool inner) { return DuplicateEdgeCurves(true); }
+    public Point3d[] DuplicateVertices()
+    {
+      var pts = new List<Point3d>();
+      foreach (var f in m_faces) foreach (var p in f) if (!pts.Any(q => q.EpsilonEquals(p, 1e-9))) pts.Add(p);
+      return pts.ToArray();
+    }
+
+    internal static Vector3d PolygonNormal(IList<Point3d> f)
+    {
+      var n = new Vector3d();
+      for (int i = 0; i < f.Count; i++)
+      {
+        var a = f[i]; var b = f[(i + 1) % f.Count];
+        n += new Vector3d((a.Y - b.Y) * (a.Z + b.Z), (a.Z - b.Z) * (a.X + b.X), (a.X - b.X) * (a.Y + b.Y));
+      }
+      return n * 0.5;
+    }
+    public double GetArea() { return m_faces.Sum(f => PolygonNormal(f).Length); }
+    public double GetArea(double relativeTolerance, double absoluteTolerance) { return GetArea(); }
+    /// <summary>Divergence theorem over the faces; meaningful for solids.</summary>
+    public double GetVolume()
+    {
+      double v = 0;
+      foreach (var f in m_faces)
+        for (int i = 1; i + 1 < f.Count; i++)
+          v += (new Vector3d(f[0]) * Vector3d.CrossProduct(new Vector3d(f[i]), new Vector3d(f[i + 1]))) / 6.0;
+      return Math.Abs(v);
+    }
+    public double GetVolume(double relativeTolerance, double absoluteTolerance) { return GetVolume(); }
+
+    internal override IEnumerable<Point3d> DefiningPoints() { return m_faces.SelectMany(f => f); }
+    internal override void ApplyTransform(Transform xform)
+    {
+      foreach (var f in m_faces) for (int i = 0; i < f.Count; i++) f[i] = xform * f[i];
+    }
+    internal override GeometryBase DuplicateShallowCopy() { return new Brep(m_faces); }
+    public Brep DuplicateBrep() { return (Brep)Duplicate(); }
+    public void Flip() { foreach (var f in m_faces) f.Reverse(); }
+    public void Append(Brep other) { if (other != null) foreach (var f in other.m_faces) m_faces.Add(f.ToList()); }
+
+    public static Brep CreateFromBox(Box box)
+    {
+      if (!box.IsValid) return null;
+      return CreateFromBox(box.GetCorners());
+    }
+    public static Brep CreateFromBox(BoundingBox box) { return box.IsValid ? CreateFromBox(box.GetCorners()) : null; }
+    public static Brep CreateFromBox(IEnumerable<Point3d> corners)
+    {
+      var c = corners.ToArray();
+      if (c.Length != 8) return null;
+      return new Brep(new[]
+      {
+        new[] { c[0], c[3], c[2], c[1] }, new[] { c[4], c[5], c[6], c[7] },
+        new[] { c[0], c[1], c[5], c[4] }, new[] { c[1], c[2], c[6], c[5] },
+        new[] { c[2], c[3], c[7], c[6] }, new[] { c[3], c[0], c[4], c[7] }
+      });
+    }
+    public static Brep CreateFromCornerPoints(Point3d a, Point3d b, Point3d c, double tolerance) { return new Brep(new[] { new[] { a, b, c } }); }
+    public static Brep CreateFromCornerPoints(Point3d a, Point3d b, Point3d c, Point3d d, double tolerance) { return new Brep(new[] { new[] { a, b, c, d } }); }
+    public static Brep[] JoinBreps(IEnumerable<Brep> brepsToJoin, double tolerance)
+    {
+      var b = new Brep();
+      foreach (var x in brepsToJoin) b.Append(x);
+      return b.m_faces.Count == 0 ? null : new[] { b };
+    }
+  }
+}

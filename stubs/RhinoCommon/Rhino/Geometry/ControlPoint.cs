@@ -1,0 +1,15 @@
+// Stand-in for the host's control point (location and weight).
+namespace Rhino.Geometry
+{
+  public struct ControlPoint
+  {
+    public ControlPoint(Point3d pt) { Location = pt; Weight = 1.0; }
+    public ControlPoint(Point3d pt, double weight) { Location = pt; Weight = weight; }
+    public ControlPoint(double x, double y, double z) : this(new Point3d(x, y, z)) { }
+    public Point3d Location { get; set; }
+    public double Weight { get; set; }
+    public double X => Location.X;
+    public double Y => Location.Y;
+    public double Z => Location.Z;
+  }
+}

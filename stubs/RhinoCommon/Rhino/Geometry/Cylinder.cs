@@ -1,0 +1,43 @@
+// Stand-in for the host's cylinder: a base circle and a height interval, real arithmetic.
+using System;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public struct Cylinder
+  {
+    Circle m_circle;
+    double m_h0, m_h1;
+
+    public Cylinder(Circle baseCircle) { m_circle = baseCircle; m_h0 = 0; m_h1 = 0; }
+    public Cylinder(Circle baseCircle, double height) { m_circle = baseCircle; m_h0 = 0; m_h1 = height; }
+
+    public static Cylinder Unset => new Cylinder(Circle.Unset, RhinoMath.UnsetValue);
+
+    public bool IsValid => m_circle.IsValid && RhinoMath.IsValidDouble(m_h0) && RhinoMath.IsValidDouble(m_h1);
+    public bool IsFinite => m_h0 != m_h1;
+    public Plane BasePlane { get { return m_circle.Plane; } set { var c = m_circle; c.Plane = value; m_circle = c; } }
+    public double Radius { get { return m_circle.Radius; } set { var c = m_circle; c.Radius = value; m_circle = c; } }
+    public double Height1 { get { return m_h0; } set { m_h0 = value; } }
+    public double Height2 { get { return m_h1; } set { m_h1 = value; } }
+    public double TotalHeight => m_h1 - m_h0;
+    public Point3d Center => m_circle.Plane.Origin;
+    public Vector3d Axis => m_circle.Plane.ZAxis;
+
+    public Circle CircleAt(double linearParameter)
+    {
+      var c = m_circle;
+      var p = c.Plane;
+      p.Origin = p.Origin + p.ZAxis * linearParameter;
+      c.Plane = p;
+      return c;
+    }
+    public Line LineAt(double angularParameter)
+    {
+      var p0 = CircleAt(m_h0).PointAt(angularParameter);
+      var p1 = CircleAt(m_h1).PointAt(angularParameter);
+      return new Line(p0, p1);
+    }
+    public Brep ToBrep(bool capBottom, bool capTop) { return null; }
+  }
+}

@@ -1,0 +1,75 @@
+// Stand-in for the host's geometry base: holds user strings and answers its bounding box and transforms.
+using System;
+using System.Collections.Generic;
+using System.Collections.Specialized;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public abstract class GeometryBase : Runtime.CommonObject
+  {
+    Dictionary<string, string> m_user_strings = new Dictionary<string, string>();
+
+    public abstract DocObjects.ObjectType ObjectType { get; }
+
+    /// <summary>The points that define the geometry, used for bounding boxes and transforms.</summary>
+    internal virtual IEnumerable<Point3d> DefiningPoints() { yield break; }
+    internal virtual void ApplyTransform(Transform xform) { }
+    internal virtual GeometryBase DuplicateShallowCopy() { return (GeometryBase)MemberwiseClone(); }
+
+    public virtual bool Transform(Transform xform)
+    {
+      if (!xform.IsValid) return false;
+      ApplyTransform(xform);
+      return true;
+    }
+    public bool Translate(Vector3d translationVector) { return Transform(Geometry.Transform.Translation(translationVector)); }
+    public bool Translate(double x, double y, double z) { return Translate(new Vector3d(x, y, z)); }
+    public bool Scale(double scaleFactor) { return Transform(Geometry.Transform.Scale(Point3d.Origin, scaleFactor)); }
+    public bool Rotate(double angleRadians, Vector3d rotationAxis, Point3d rotationCenter)
+    {
+      return Transform(Geometry.Transform.Rotation(angleRadians, rotationAxis, rotationCenter));
+    }
+
+    public BoundingBox GetBoundingBox(bool accurate) { return new BoundingBox(DefiningPoints()); }
+    public BoundingBox GetBoundingBox(Transform xform) { return new BoundingBox(DefiningPoints(), xform); }
+    public BoundingBox GetBoundingBox(Plane plane)
+    {
+      return new BoundingBox(DefiningPoints(), Geometry.Transform.ChangeBasis(Plane.WorldXY, plane));
+    }
+    public BoundingBox GetBoundingBox(Plane plane, out Box worldBox)
+    {
+      var bb = GetBoundingBox(plane);
+      worldBox = new Box(plane, new Interval(bb.Min.X, bb.Max.X), new Interval(bb.Min.Y, bb.Max.Y), new Interval(bb.Min.Z, bb.Max.Z));
+      return bb;
+    }
+
+    public virtual GeometryBase Duplicate()
+    {
+      var copy = DuplicateShallowCopy();
+      copy.m_user_strings = new Dictionary<string, string>();
+      foreach (var kv in m_user_strings) copy.m_user_strings[kv.Key] = kv.Value;
+      return copy;
+    }
+
+    public virtual bool HasBrepForm => false;
+    public bool IsDeformable => true;
+    public bool MakeDeformable() { return true; }
+
+    public bool SetUserString(string key, string value)
+    {
+      if (value == null) m_user_strings.Remove(key); else m_user_strings[key] = value;
+      return true;
+    }
+    public string GetUserString(string key) { m_user_strings.TryGetValue(key, out var v); return v; }
+    public int UserStringCount => m_user_strings.Count;
+    public NameValueCollection GetUserStrings()
+    {
+      var c = new NameValueCollection();
+      foreach (var kv in m_user_strings) c.Add(kv.Key, kv.Value);
+      return c;
+    }
+    public bool DeleteUserString(string key) { return m_user_strings.Remove(key); }
+    public void DeleteAllUserStrings() { m_user_strings.Clear(); }
+  }
+}

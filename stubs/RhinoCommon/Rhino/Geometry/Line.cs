@@ -1,0 +1,68 @@
+// Stand-in for the host's line segment value type: real arithmetic.
+using System;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public struct Line : IEquatable<Line>
+  {
+    Point3d m_from, m_to;
+    public Line(Point3d from, Point3d to) { m_from = from; m_to = to; }
+    public Line(Point3d start, Vector3d span) { m_from = start; m_to = start + span; }
+    public Line(Point3d start, Vector3d direction, double length)
+    {
+      var d = direction; d.Unitize();
+      m_from = start; m_to = start + d * length;
+    }
+    public Line(double x0, double y0, double z0, double x1, double y1, double z1)
+    { m_from = new Point3d(x0, y0, z0); m_to = new Point3d(x1, y1, z1); }
+
+    public static Line Unset => new Line(Point3d.Unset, Point3d.Unset);
+
+    public Point3d From { get { return m_from; } set { m_from = value; } }
+    public Point3d To { get { return m_to; } set { m_to = value; } }
+    public double FromX { get { return m_from.X; } set { m_from.X = value; } }
+    public double FromY { get { return m_from.Y; } set { m_from.Y = value; } }
+    public double FromZ { get { return m_from.Z; } set { m_from.Z = value; } }
+    public double ToX { get { return m_to.X; } set { m_to.X = value; } }
+    public double ToY { get { return m_to.Y; } set { m_to.Y = value; } }
+    public double ToZ { get { return m_to.Z; } set { m_to.Z = value; } }
+    public bool IsValid => m_from.IsValid && m_to.IsValid && m_from != m_to;
+    public double Length { get { return m_from.DistanceTo(m_to); } set { var d = UnitTangent; m_to = m_from + d * value; } }
+    public Vector3d Direction => m_to - m_from;
+    public Vector3d UnitTangent { get { var d = Direction; d.Unitize(); return d; } }
+    public Point3d PointAt(double t) { return (1 - t) * m_from + t * m_to; }
+    public Point3d PointAtLength(double distance) { return m_from + UnitTangent * distance; }
+    public double ClosestParameter(Point3d testPoint)
+    {
+      var d = Direction; double dd = d * d;
+      if (dd == 0) return 0;
+      return ((testPoint - m_from) * d) / dd;
+    }
+    public Point3d ClosestPoint(Point3d testPoint, bool limitToFiniteSegment)
+    {
+      double t = ClosestParameter(testPoint);
+      if (limitToFiniteSegment) t = Math.Max(0, Math.Min(1, t));
+      return PointAt(t);
+    }
+    public double DistanceTo(Point3d testPoint, bool limitToFiniteSegment) { return ClosestPoint(testPoint, limitToFiniteSegment).DistanceTo(testPoint); }
+    public double MinimumDistanceTo(Point3d testPoint) { return DistanceTo(testPoint, true); }
+    public void Flip() { var t = m_from; m_from = m_to; m_to = t; }
+    public bool Transform(Transform xform) { m_from = xform * m_from; m_to = xform * m_to; return true; }
+    public bool Extend(double startLength, double endLength)
+    {
+      var d = UnitTangent;
+      m_from -= d * startLength; m_to += d * endLength;
+      return true;
+    }
+    public BoundingBox BoundingBox => new BoundingBox(new[] { m_from, m_to });
+    public LineCurve ToNurbsCurve() { return new LineCurve(this); }
+    public static bool operator ==(Line a, Line b) { return a.m_from == b.m_from && a.m_to == b.m_to; }
+    public static bool operator !=(Line a, Line b) { return !(a == b); }
+    public bool Equals(Line other) { return this == other; }
+    public override bool Equals(object obj) { return obj is Line l && this == l; }
+    public override int GetHashCode() { return m_from.GetHashCode() ^ (m_to.GetHashCode() * 397); }
+    public bool EpsilonEquals(Line other, double epsilon) { return m_from.EpsilonEquals(other.m_from, epsilon) && m_to.EpsilonEquals(other.m_to, epsilon); }
+    public override string ToString() { return string.Format("{0},{1}", m_from, m_to); }
+  }
+}

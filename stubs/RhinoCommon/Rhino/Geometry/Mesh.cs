@@ -1,0 +1,282 @@
+// Stand-in for the host's polygon mesh: vertices and faces in memory, with the measures,
+// topology and edits computed from them.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public class Mesh : GeometryBase
+  {
+    internal List<Point3d> m_vertices = new List<Point3d>();
+    internal List<MeshFace> m_faces = new List<MeshFace>();
+    internal List<Vector3f> m_normals = new List<Vector3f>();
+    internal List<Vector3f> m_face_normals = new List<Vector3f>();
+    internal List<System.Drawing.Color> m_colors = new List<System.Drawing.Color>();
+
+    public Mesh() { }
+    public override DocObjects.ObjectType ObjectType => DocObjects.ObjectType.Mesh;
+    public override bool IsValid => base.IsValid && m_vertices.Count > 0 && m_faces.Count > 0 && m_faces.All(f => f.IsValid(m_vertices.Count));
+
+    public Collections.MeshVertexList Vertices => new Collections.MeshVertexList(this);
+    public Collections.MeshFaceList Faces => new Collections.MeshFaceList(this);
+    public Collections.MeshVertexNormalList Normals => new Collections.MeshVertexNormalList(this);
+    public Collections.MeshFaceNormalList FaceNormals => new Collections.MeshFaceNormalList(this);
+    public Collections.MeshVertexColorList VertexColors => new Collections.MeshVertexColorList(this);
+    public Collections.MeshTopologyEdgeList TopologyEdges => new Collections.MeshTopologyEdgeList(this);
+
+    /// <summary>Closed when every edge (by vertex position) is shared by exactly two faces.</summary>
+    public bool IsClosed
+    {
+      get
+      {
+        var uses = EdgeUses();
+        return uses.Count > 0 && uses.Values.All(v => v.Count == 2);
+      }
+    }
+    public bool IsManifold(bool topologicalTest, out bool isOriented, out bool hasBoundary)
+    {
+      var uses = EdgeUses();
+      hasBoundary = uses.Values.Any(v => v.Count == 1);
+      isOriented = true;
+      return uses.Values.All(v => v.Count <= 2);
+    }
+
+    internal int TopologyIndex(int vertex)
+    {
+      var p = m_vertices[vertex];
+      for (int i = 0; i < m_vertices.Count; i++) if (m_vertices[i] == p) return i;
+      return vertex;
+    }
+    /// <summary>Edges keyed by the two topological vertex indices, with the faces that use them.</summary>
+    internal Dictionary<(int, int), List<int>> EdgeUses()
+    {
+      var d = new Dictionary<(int, int), List<int>>();
+      var topo = Enumerable.Range(0, m_vertices.Count).Select(TopologyIndex).ToArray();
+      for (int fi = 0; fi < m_faces.Count; fi++)
+      {
+        var idx = m_faces[fi].Indices();
+        for (int k = 0; k < idx.Length; k++)
+        {
+          int a = topo[idx[k]], b = topo[idx[(k + 1) % idx.Length]];
+          var key = a < b ? (a, b) : (b, a);
+          if (!d.TryGetValue(key, out var list)) d[key] = list = new List<int>();
+          list.Add(fi);
+        }
+      }
+      return d;
+    }
+
+    internal Point3d[] FacePoints(int index) { return m_faces[index].Indices().Select(i => m_vertices[i]).ToArray(); }
+    internal double FaceArea(int index) { return Brep.PolygonNormal(FacePoints(index)).Length; }
+
+    internal override IEnumerable<Point3d> DefiningPoints() { return m_vertices; }
+    internal override void ApplyTransform(Transform xform)
+    {
+      for (int i = 0; i < m_vertices.Count; i++) m_vertices[i] = xform * m_vertices[i];
+      if (m_normals.Count > 0) Normals.ComputeNormals();
+      if (m_face_normals.Count > 0) FaceNormals.ComputeFaceNormals();
+    }
+    internal override GeometryBase DuplicateShallowCopy()
+    {
+      var m = new Mesh();
+      m.CopyFrom(this);
+      return m;
+    }
+    public Mesh DuplicateMesh() { return (Mesh)Duplicate(); }
+    public void CopyFrom(Mesh other)
+    {
+      m_vertices = new List<Point3d>(other.m_vertices); m_faces = new List<MeshFace>(other.m_faces);
+      m_normals = new List<Vector3f>(other.m_normals); m_face_normals = new List<Vector3f>(other.m_face_normals);
+      m_colors = new List<System.Drawing.Color>(other.m_colors);
+    }
+
+    public void Append(Mesh other)
+    {
+      if (other == null) return;
+      int offset = m_vertices.Count;
+      m_vertices.AddRange(other.m_vertices);
+      foreach (var f in other.m_faces) m_faces.Add(new MeshFace(f.A + offset, f.B + offset, f.C + offset, f.D + offset));
+      if (m_normals.Count > 0 || other.m_normals.Count > 0) Normals.ComputeNormals();
+      m_face_normals.Clear();
+    }
+    public void Append(IEnumerable<Mesh> meshes) { foreach (var m in meshes) Append(m); }
+
+    /// <summary>Removes vertices no face uses.</summary>
+    public bool Compact()
+    {
+      var used = new SortedSet<int>(m_faces.SelectMany(f => f.Indices()));
+      var map = new Dictionary<int, int>();
+      var verts = new List<Point3d>();
+      foreach (var i in used) { map[i] = verts.Count; verts.Add(m_vertices[i]); }
+      m_faces = m_faces.Select(f => new MeshFace(map[f.A], map[f.B], map[f.C], map[f.D])).ToList();
+      m_vertices = verts;
+      if (m_normals.Count > 0) Normals.ComputeNormals();
+      if (m_colors.Count > 0) m_colors.Clear();
+      return true;
+    }
+
+    /// <summary>Merges vertices at the same location.</summary>
+    public void Weld(double angleToleranceRadians)
+    {
+      var map = new int[m_vertices.Count];
+      var verts = new List<Point3d>();
+      for (int i = 0; i < m_vertices.Count; i++)
+      {
+        int j = verts.IndexOf(m_vertices[i]);
+        if (j < 0) { j = verts.Count; verts.Add(m_vertices[i]); }
+        map[i] = j;
+      }
+      m_vertices = verts;
+      m_faces = m_faces.Select(f => new MeshFace(map[f.A], map[f.B], map[f.C], map[f.D])).ToList();
+      if (m_normals.Count > 0) Normals.ComputeNormals();
+    }
+    public bool UnifyNormals() { return true; }
+    public void Flip(bool vertexNormals, bool faceNormals, bool faceOrientation)
+    {
+      if (faceOrientation) m_faces = m_faces.Select(f => f.Flip()).ToList();
+      if (vertexNormals) m_normals = m_normals.Select(n => -n).ToList();
+      if (faceNormals) m_face_normals = m_face_normals.Select(n => -n).ToList();
+    }
+    public bool RebuildNormals() { Normals.ComputeNormals(); FaceNormals.ComputeFaceNormals(); return true; }
+
+    /// <summary>Pieces whose faces share vertex positions.</summary>
+    public Mesh[] SplitDisjointPieces()
+    {
+      var uses = EdgeUses();
+      var topo = Enumerable.Range(0, m_vertices.Count).Select(TopologyIndex).ToArray();
+      var parent = Enumerable.Range(0, m_faces.Count).ToArray();
+      int Find(int x) { while (parent[x] != x) x = parent[x] = parent[parent[x]]; return x; }
+      var byVertex = new Dictionary<int, int>();
+      for (int fi = 0; fi < m_faces.Count; fi++)
+        foreach (var v in m_faces[fi].Indices())
+        {
+          int t = topo[v];
+          if (byVertex.TryGetValue(t, out int other)) parent[Find(fi)] = Find(other); else byVertex[t] = fi;
+        }
+      var groups = Enumerable.Range(0, m_faces.Count).GroupBy(Find).ToList();
+      var pieces = new List<Mesh>();
+      foreach (var g in groups)
+      {
+        var m = new Mesh { m_vertices = new List<Point3d>(m_vertices), m_faces = g.Select(i => m_faces[i]).ToList() };
+        m.Compact();
+        pieces.Add(m);
+      }
+      return pieces.ToArray();
+    }
+
+    /// <summary>Collapses each face whose measure is within the limits to its centre; returns the count.</summary>
+    internal int CollapseFaces(Func<int, double> measure, double lessThan, double greaterThan)
+    {
+      int count = 0;
+      var collapsed = new HashSet<int>();
+      for (int fi = 0; fi < m_faces.Count; fi++)
+      {
+        double m = measure(fi);
+        bool hit = (greaterThan > 0 && lessThan > 0) ? (m > greaterThan && m < lessThan) : greaterThan > 0 ? m > greaterThan : lessThan > 0 && m < lessThan;
+        if (!hit) continue;
+        var idx = m_faces[fi].Indices();
+        if (idx.Any(collapsed.Contains)) continue;
+        var c = new Point3d();
+        foreach (var i in idx) c += m_vertices[i];
+        c /= idx.Length;
+        foreach (var i in idx)
+        {
+          var p = m_vertices[i];
+          for (int k = 0; k < m_vertices.Count; k++) if (m_vertices[k] == p) { m_vertices[k] = c; collapsed.Add(k); }
+        }
+        count++;
+      }
+      if (count > 0)
+      {
+        Weld(Math.PI);
+        m_faces = m_faces.Where(f => f.IsValid(m_vertices.Count)).Select(f => f.IsQuad && (f.C == f.D || f.D == f.A) ? new MeshFace(f.A, f.B, f.C) : f).Where(f => f.IsValid(m_vertices.Count)).ToList();
+        Compact();
+      }
+      return count;
+    }
+    public int CollapseFacesByArea(double lessThanArea, double greaterThanArea) { return CollapseFaces(FaceArea, lessThanArea, greaterThanArea); }
+    public int CollapseFacesByEdgeLength(bool bGreaterThan, double edgeLength)
+    {
+      return CollapseFaces(fi => { var p = FacePoints(fi); double m = double.MaxValue, M = 0; for (int k = 0; k < p.Length; k++) { double l = p[k].DistanceTo(p[(k + 1) % p.Length]); m = Math.Min(m, l); M = Math.Max(M, l); } return bGreaterThan ? M : m; },
+        bGreaterThan ? 0 : edgeLength, bGreaterThan ? edgeLength : 0);
+    }
+    public int CollapseFacesByByAspectRatio(double aspectRatio) { return CollapseFaces(fi => Faces.GetFaceAspectRatio(fi), 0, aspectRatio); }
+
+    public Mesh Offset(double distance) { var m = DuplicateMesh(); m.Normals.ComputeNormals(); for (int i = 0; i < m.m_vertices.Count; i++) m.m_vertices[i] += new Vector3d(m.m_normals[i]) * distance; return m; }
+    public bool Reduce(int desiredPolygonCount, bool allowDistortion, int accuracy, bool normalizeSize) { return false; }
+    public bool MatchEdges(double distance, bool rachet) { return false; }
+
+    public double Area() { return Enumerable.Range(0, m_faces.Count).Sum(FaceArea); }
+
+    // ---- construction
+    public static Mesh CreateFromPlane(Plane plane, Interval xInterval, Interval yInterval, int xCount, int yCount)
+    {
+      if (xCount < 1 || yCount < 1) return null;
+      var m = new Mesh();
+      for (int j = 0; j <= yCount; j++)
+        for (int i = 0; i <= xCount; i++)
+          m.m_vertices.Add(plane.PointAt(xInterval.ParameterAt((double)i / xCount), yInterval.ParameterAt((double)j / yCount)));
+      for (int j = 0; j < yCount; j++)
+        for (int i = 0; i < xCount; i++)
+        {
+          int a = j * (xCount + 1) + i;
+          m.m_faces.Add(new MeshFace(a, a + 1, a + xCount + 2, a + xCount + 1));
+        }
+      m.Normals.ComputeNormals();
+      return m;
+    }
+    public static Mesh CreateFromBox(BoundingBox box, int xCount, int yCount, int zCount) { return CreateFromBox(box.GetCorners(), xCount, yCount, zCount); }
+    public static Mesh CreateFromBox(Box box, int xCount, int yCount, int zCount) { return CreateFromBox(box.GetCorners(), xCount, yCount, zCount); }
+    /// <summary>Six grids, one per side of the box with the 8 corners (bounding-box order), welded.</summary>
+    public static Mesh CreateFromBox(IEnumerable<Point3d> corners, int xCount, int yCount, int zCount)
+    {
+      var c = corners.ToArray();
+      if (c.Length != 8 || xCount < 1 || yCount < 1 || zCount < 1) return null;
+      var m = new Mesh();
+      void Side(Point3d o, Point3d u, Point3d v, Point3d uv, int nu, int nv)
+      {
+        int start = m.m_vertices.Count;
+        for (int j = 0; j <= nv; j++)
+          for (int i = 0; i <= nu; i++)
+          {
+            double s = (double)i / nu, t = (double)j / nv;
+            m.m_vertices.Add(Point3d.Interpolate(Point3d.Interpolate(o, u, s), Point3d.Interpolate(v, uv, s), t));
+          }
+        for (int j = 0; j < nv; j++)
+          for (int i = 0; i < nu; i++)
+          {
+            int a = start + j * (nu + 1) + i;
+            m.m_faces.Add(new MeshFace(a, a + 1, a + nu + 2, a + nu + 1));
+          }
+      }
+      Side(c[0], c[3], c[1], c[2], yCount, xCount);      // bottom, facing down
+      Side(c[4], c[5], c[7], c[6], xCount, yCount);      // top
+      Side(c[0], c[1], c[4], c[5], xCount, zCount);      // front
+      Side(c[1], c[2], c[5], c[6], yCount, zCount);      // right
+      Side(c[2], c[3], c[6], c[7], xCount, zCount);      // back
+      Side(c[3], c[0], c[7], c[4], yCount, zCount);      // left
+      m.Weld(Math.PI);
+      m.Normals.ComputeNormals();
+      return m;
+    }
+    /// <summary>The planar faces of a brep, each fanned into triangles (quads kept).</summary>
+    public static Mesh[] CreateFromBrep(Brep brep, MeshingParameters meshingParameters)
+    {
+      if (brep == null) return null;
+      var list = new List<Mesh>();
+      foreach (var f in brep.m_faces)
+      {
+        var m = new Mesh();
+        m.m_vertices.AddRange(f);
+        if (f.Count == 4) m.m_faces.Add(new MeshFace(0, 1, 2, 3));
+        else for (int i = 1; i + 1 < f.Count; i++) m.m_faces.Add(new MeshFace(0, i, i + 1));
+        m.Normals.ComputeNormals();
+        list.Add(m);
+      }
+      return list.ToArray();
+    }
+    public static Mesh[] CreateFromBrep(Brep brep) { return CreateFromBrep(brep, null); }
+  }
+}

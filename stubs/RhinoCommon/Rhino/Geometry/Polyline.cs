@@ -1,0 +1,100 @@
+// Stand-in for the host's polyline (a list of points): real arithmetic.
+using System;
+using System.Collections.Generic;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public class Polyline : Rhino.Collections.Point3dList
+  {
+    public Polyline() { }
+    public Polyline(int initialCapacity) : base(initialCapacity) { }
+    public Polyline(IEnumerable<Point3d> collection) : base(collection) { }
+
+    public bool IsValid => Count >= 2 && SegmentCount > 0;
+    public bool IsClosed => Count >= 3 && this[0] == this[Count - 1];
+    public int SegmentCount => Math.Max(0, Count - 1);
+    public double Length
+    {
+      get
+      {
+        double len = 0;
+        for (int i = 1; i < Count; i++) len += this[i - 1].DistanceTo(this[i]);
+        return len;
+      }
+    }
+    public Point3d PointAt(double t)
+    {
+      if (Count == 0) return Point3d.Unset;
+      int i = (int)Math.Floor(t);
+      if (i < 0) return this[0];
+      if (i >= Count - 1) return this[Count - 1];
+      return Point3d.Interpolate(this[i], this[i + 1], t - i);
+    }
+    public Line SegmentAt(int index) { return new Line(this[index], this[index + 1]); }
+    public Line[] GetSegments()
+    {
+      var lines = new Line[SegmentCount];
+      for (int i = 0; i < lines.Length; i++) lines[i] = SegmentAt(i);
+      return lines;
+    }
+    public Point3d CenterPoint()
+    {
+      if (Count == 0) return Point3d.Unset;
+      var c = new Point3d();
+      int n = IsClosed ? Count - 1 : Count;
+      for (int i = 0; i < n; i++) c += this[i];
+      return c / n;
+    }
+    public int DeleteShortSegments(double tolerance)
+    {
+      int removed = 0;
+      for (int i = Count - 1; i > 0; i--)
+        if (this[i].DistanceTo(this[i - 1]) <= tolerance) { RemoveAt(i); removed++; }
+      return removed;
+    }
+    /// <summary>Removes points that lie within the tolerance of the line through their neighbours (Douglas-Peucker); returns how many were removed.</summary>
+    public int ReduceSegments(double tolerance)
+    {
+      if (Count < 3) return 0;
+      var keep = new bool[Count];
+      keep[0] = keep[Count - 1] = true;
+      var stack = new System.Collections.Generic.Stack<(int, int)>();
+      stack.Push((0, Count - 1));
+      while (stack.Count > 0)
+      {
+        var (a, b) = stack.Pop();
+        double max = -1; int index = -1;
+        var line = new Line(this[a], this[b]);
+        for (int i = a + 1; i < b; i++)
+        {
+          double d = line.Length > 0 ? line.DistanceTo(this[i], true) : this[i].DistanceTo(this[a]);
+          if (d > max) { max = d; index = i; }
+        }
+        if (index >= 0 && max > tolerance) { keep[index] = true; stack.Push((a, index)); stack.Push((index, b)); }
+      }
+      int removed = 0;
+      for (int i = Count - 1; i >= 0; i--) if (!keep[i]) { RemoveAt(i); removed++; }
+      return removed;
+    }
+    public void Transform(Transform xform)
+    {
+      for (int i = 0; i < Count; i++) this[i] = xform * this[i];
+    }
+    public PolylineCurve ToPolylineCurve() { return new PolylineCurve(this); }
+    public NurbsCurve ToNurbsCurve() { return NurbsCurve.CreateFromPolyline(this); }
+    public Polyline Duplicate() { return new Polyline(this); }
+    public static Polyline CreateInscribedPolygon(Circle circle, int sideCount)
+    {
+      var pl = new Polyline(sideCount + 1);
+      for (int i = 0; i < sideCount; i++) pl.Add(circle.PointAt(2 * Math.PI * i / sideCount));
+      pl.Add(pl[0]);
+      return pl;
+    }
+    public static Polyline CreateCircumscribedPolygon(Circle circle, int sideCount)
+    {
+      var r = circle.Radius / Math.Cos(Math.PI / sideCount);
+      return CreateInscribedPolygon(new Circle(circle.Plane, r), sideCount);
+    }
+  }
+}

@@ -1,0 +1,64 @@
+// Stand-in for the host's sphere: an equatorial plane and a radius, real arithmetic.
+using System;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public struct Sphere
+  {
+    Plane m_plane;
+    double m_radius;
+
+    public Sphere(Point3d center, double radius) { m_plane = Plane.WorldXY; m_plane.Origin = center; m_radius = radius; }
+    public Sphere(Plane equatorialPlane, double radius) { m_plane = equatorialPlane; m_radius = radius; }
+
+    public static Sphere Unset => new Sphere(Plane.Unset, RhinoMath.UnsetValue);
+
+    public bool IsValid => m_plane.IsValid && RhinoMath.IsValidDouble(m_radius) && m_radius > 0;
+    public Plane EquatorialPlane { get { return m_plane; } set { m_plane = value; } }
+    public Point3d Center { get { return m_plane.Origin; } set { m_plane.Origin = value; } }
+    public double Radius { get { return m_radius; } set { m_radius = value; } }
+    public double Diameter { get { return 2 * m_radius; } set { m_radius = 0.5 * value; } }
+    public Point3d NorthPole => m_plane.Origin + m_plane.ZAxis * m_radius;
+    public Point3d SouthPole => m_plane.Origin - m_plane.ZAxis * m_radius;
+    public BoundingBox BoundingBox
+    {
+      get { var c = Center; var r = Math.Abs(m_radius); return new BoundingBox(c.X - r, c.Y - r, c.Z - r, c.X + r, c.Y + r, c.Z + r); }
+    }
+
+    /// <summary>The point at longitude and latitude (radians).</summary>
+    public Point3d PointAt(double longitudeRadians, double latitudeRadians)
+    {
+      return m_plane.Origin + NormalAt(longitudeRadians, latitudeRadians) * m_radius;
+    }
+    public Vector3d NormalAt(double longitudeRadians, double latitudeRadians)
+    {
+      double cl = Math.Cos(latitudeRadians);
+      return m_plane.XAxis * (cl * Math.Cos(longitudeRadians)) + m_plane.YAxis * (cl * Math.Sin(longitudeRadians)) + m_plane.ZAxis * Math.Sin(latitudeRadians);
+    }
+    public Point3d ClosestPoint(Point3d testPoint)
+    {
+      var v = testPoint - Center;
+      if (!v.Unitize()) return NorthPole;
+      return Center + v * m_radius;
+    }
+    public Circle LatitudeRadians(double radians)
+    {
+      var p = m_plane;
+      p.Origin = m_plane.Origin + m_plane.ZAxis * (m_radius * Math.Sin(radians));
+      return new Circle(p, m_radius * Math.Cos(radians));
+    }
+    public Circle LatitudeDegrees(double degrees) { return LatitudeRadians(RhinoMath.ToRadians(degrees)); }
+    public bool Transform(Transform xform)
+    {
+      var p = m_plane;
+      var onSurface = xform * (m_plane.Origin + m_plane.XAxis * m_radius);
+      if (!p.Transform(xform)) return false;
+      m_plane = p;
+      m_radius = p.Origin.DistanceTo(onSurface);
+      return true;
+    }
+    public bool Translate(Vector3d delta) { m_plane.Origin = m_plane.Origin + delta; return true; }
+    public Brep ToBrep() { return null; }
+  }
+}

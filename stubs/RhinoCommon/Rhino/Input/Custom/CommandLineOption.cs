@@ -1,0 +1,22 @@
+// Stand-in for one option of a command-line prompt.
+namespace Rhino.Input.Custom
+{
+  public class CommandLineOption
+  {
+    internal CommandLineOption(int index, string englishName, string localName) { Index = index; EnglishName = englishName; LocalName = localName ?? englishName; CurrentListOptionIndex = -1; }
+    public int Index { get; }
+    public string EnglishName { get; }
+    public string LocalName { get; }
+    public int CurrentListOptionIndex { get; internal set; }
+    public string StringOptionValue { get; internal set; }
+    public double NumberOptionValue { get; internal set; } = RhinoMath.UnsetValue;
+    internal OptionToggle Toggle;
+    internal OptionDouble Double;
+    internal OptionInteger Integer;
+    internal OptionColor Color;
+    internal string[] ListValues;
+    internal bool IsStringOption;
+    internal string Value;
+    public override string ToString() { return EnglishName; }
+  }
+}

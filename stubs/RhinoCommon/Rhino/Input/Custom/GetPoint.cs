@@ -1,0 +1,82 @@
+// Stand-in for the host's point getter: a typed "x,y,z" (or "x,y") is a point, "@dx,dy,dz" is
+// relative to the base point; nothing is drawn.
+using System;
+using System.Collections.Generic;
+using Rhino.Geometry;
+
+namespace Rhino.Input.Custom
+{
+  public class GetPoint : GetBaseClass
+  {
+    Point3d m_base = Point3d.Unset;
+    readonly List<Point3d> m_snaps = new List<Point3d>();
+    Plane? m_constraint_plane;
+    Line? m_constraint_line;
+    Curve m_constraint_curve;
+
+    public GetPoint() { }
+    public Point3d BasePoint => m_base;
+    public void SetBasePoint(Point3d basePoint, bool showDistanceInStatusBar) { m_base = basePoint; }
+    public void AddSnapPoint(Point3d point) { m_snaps.Add(point); }
+    public void AddSnapPoints(Point3d[] points) { m_snaps.AddRange(points); }
+    public void ClearSnapPoints() { m_snaps.Clear(); }
+    public void DrawLineFromPoint(Point3d startPoint, bool showDistanceInStatusBar) { }
+    public void EnableDrawLineFromPoint(bool enable) { }
+    public void PermitObjectSnap(bool permit) { }
+    public void PermitConstraintOptions(bool permit) { }
+    public void PermitOrthoSnap(bool permit) { }
+    public void PermitElevatorMode(int permitMode) { }
+    public void EnableSnapToCurves(bool enable) { }
+    public void EnableObjectSnapCursors(bool enable) { }
+    public void EnableCurveSnapArrow(bool drawDirectionArrowAtSnapPoint, bool reverseArrow) { }
+    public bool FullFrameRedrawDuringGet { get; set; }
+    public System.Drawing.Color DynamicDrawColor { get; set; } = System.Drawing.Color.Black;
+    public bool Constrain(Line line) { m_constraint_line = line; return true; }
+    public bool Constrain(Plane plane, bool allowElevator) { m_constraint_plane = plane; return true; }
+    public bool Constrain(Curve curve, bool allowPickingPointOffObject) { m_constraint_curve = curve; return true; }
+    public bool Constrain(Point3d from, Point3d to) { return Constrain(new Line(from, to)); }
+    public void ClearConstraints() { m_constraint_curve = null; m_constraint_line = null; m_constraint_plane = null; }
+    public bool InterruptMouseMove() { return false; }
+
+    public event EventHandler<GetPointDrawEventArgs> DynamicDraw;
+    public event EventHandler<GetPointMouseEventArgs> MouseMove;
+    public event EventHandler<GetPointMouseEventArgs> MouseDown;
+    public event EventHandler<GetPointDrawEventArgs> PostDrawObjects;
+    protected virtual void OnDynamicDraw(GetPointDrawEventArgs e) { DynamicDraw?.Invoke(this, e); }
+    protected virtual void OnMouseMove(GetPointMouseEventArgs e) { MouseMove?.Invoke(this, e); }
+    protected virtual void OnMouseDown(GetPointMouseEventArgs e) { MouseDown?.Invoke(this, e); }
+    protected virtual void OnPostDrawObjects(Display.DrawEventArgs e) { }
+
+    public Point3d Point() { return m_point; }
+    public Display.RhinoView View() { return RhinoDoc.ActiveDoc.Views.ActiveView; }
+    public ObjRefPointOn PointOnObject() { return null; }
+    public Curve PointOnCurve(out double t) { t = RhinoMath.UnsetValue; if (m_constraint_curve == null) return null; m_constraint_curve.ClosestPoint(m_point, out t); return m_constraint_curve; }
+
+    Point3d Constrained(Point3d p)
+    {
+      if (m_constraint_curve != null && m_constraint_curve.ClosestPoint(p, out double t)) return m_constraint_curve.PointAt(t);
+      if (m_constraint_line.HasValue) return m_constraint_line.Value.ClosestPoint(p, false);
+      if (m_constraint_plane.HasValue) return m_constraint_plane.Value.ClosestPoint(p);
+      return p;
+    }
+
+    internal GetResult ParsePoint(string item)
+    {
+      if (item.StartsWith("@") && m_base.IsValid && Point3d.TryParse(item.Substring(1), out Point3d rel))
+      {
+        m_point = Constrained(m_base + new Vector3d(rel));
+        return GetResult.Point;
+      }
+      if (Point3d.TryParse(item, out Point3d p))
+      {
+        m_point = Constrained(p);
+        return GetResult.Point;
+      }
+      return GetResult.NoResult;
+    }
+
+    public GetResult Get() { return Get(false); }
+    public GetResult Get(bool onMouseUp) { return Read(ParsePoint); }
+    public GetResult Get(bool onMouseUp, bool get2DPoint) { return Get(onMouseUp); }
+  }
+}

@@ -1,0 +1,114 @@
+// Stand-in for the host's plug-in and command settings: kept in memory for the session.
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Linq;
+
+namespace Rhino
+{
+  public class PersistentSettings
+  {
+    readonly Dictionary<string, object> m_values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+    readonly Dictionary<string, PersistentSettings> m_children = new Dictionary<string, PersistentSettings>(StringComparer.OrdinalIgnoreCase);
+
+    public PersistentSettings() { }
+
+    public PersistentSettings AddChild(string key)
+    {
+      if (!m_children.TryGetValue(key, out var child)) m_children[key] = child = new PersistentSettings();
+      return child;
+    }
+    public PersistentSettings GetChild(string key)
+    {
+      if (!m_children.TryGetValue(key, out var child)) throw new KeyNotFoundException(key);
+      return child;
+    }
+    public bool TryGetChild(string key, out PersistentSettings value) { return m_children.TryGetValue(key, out value); }
+    public bool DeleteChild(string key) { return m_children.Remove(key); }
+    public ICollection<string> ChildKeys => m_children.Keys;
+    public ICollection<string> Keys => m_values.Keys;
+    public bool ContainsKey(string key) { return m_values.ContainsKey(key); }
+    public void DeleteItem(string key) { m_values.Remove(key); }
+    public void ClearChangedFlag() { }
+
+    T Get<T>(string key, T defaultValue)
+    {
+      if (m_values.TryGetValue(key, out var v))
+      {
+        if (v is T t) return t;
+        try { return (T)Convert.ChangeType(v, typeof(T), CultureInfo.InvariantCulture); } catch { }
+      }
+      return defaultValue;
+    }
+    bool TryGet<T>(string key, out T value)
+    {
+      value = default(T);
+      if (!m_values.TryGetValue(key, out var v)) return false;
+      if (v is T t) { value = t; return true; }
+      try { value = (T)Convert.ChangeType(v, typeof(T), CultureInfo.InvariantCulture); return true; } catch { return false; }
+    }
+
+    public bool GetBool(string key) { return Get(key, false); }
+    public bool GetBool(string key, bool defaultValue) { return Get(key, defaultValue); }
+    public bool TryGetBool(string key, out bool value) { return TryGet(key, out value); }
+    public void SetBool(string key, bool value) { m_values[key] = value; }
+    public int GetInteger(string key) { return Get(key, 0); }
+    public int GetInteger(string key, int defaultValue) { return Get(key, defaultValue); }
+    public int GetInteger(string key, int defaultValue, int lowerBound, int upperBound)
+    {
+      int v = Get(key, defaultValue);
+      return v < lowerBound || v > upperBound ? defaultValue : v;
+    }
+    public bool TryGetInteger(string key, out int value) { return TryGet(key, out value); }
+    public void SetInteger(string key, int value) { m_values[key] = value; }
+    public uint GetUnsignedInteger(string key, uint defaultValue) { return Get(key, defaultValue); }
+    public void SetUnsignedInteger(string key, uint value) { m_values[key] = value; }
+    public double GetDouble(string key) { return Get(key, 0.0); }
+    public double GetDouble(string key, double defaultValue) { return Get(key, defaultValue); }
+    public double GetDouble(string key, double defaultValue, double lowerBound, double upperBound)
+    {
+      double v = Get(key, defaultValue);
+      return v < lowerBound || v > upperBound ? defaultValue : v;
+    }
+    public bool TryGetDouble(string key, out double value) { return TryGet(key, out value); }
+    public void SetDouble(string key, double value) { m_values[key] = value; }
+    public string GetString(string key) { return Get<string>(key, null); }
+    public string GetString(string key, string defaultValue) { return Get(key, defaultValue); }
+    public bool TryGetString(string key, out string value) { return TryGet(key, out value); }
+    public void SetString(string key, string value) { m_values[key] = value; }
+    public string[] GetStringList(string key) { return Get<string[]>(key, null); }
+    public string[] GetStringList(string key, string[] defaultValue) { return Get(key, defaultValue); }
+    public bool TryGetStringList(string key, out string[] value) { return TryGet(key, out value); }
+    public void SetStringList(string key, string[] value) { m_values[key] = value; }
+    public System.Drawing.Color GetColor(string key, System.Drawing.Color defaultValue) { return Get(key, defaultValue); }
+    public bool TryGetColor(string key, out System.Drawing.Color value) { return TryGet(key, out value); }
+    public void SetColor(string key, System.Drawing.Color value) { m_values[key] = value; }
+    public Guid GetGuid(string key, Guid defaultValue) { return Get(key, defaultValue); }
+    public bool TryGetGuid(string key, out Guid value) { return TryGet(key, out value); }
+    public void SetGuid(string key, Guid value) { m_values[key] = value; }
+    public DateTime GetDate(string key, DateTime defaultValue) { return Get(key, defaultValue); }
+    public void SetDate(string key, DateTime value) { m_values[key] = value; }
+    public System.Drawing.Point GetPoint(string key, System.Drawing.Point defaultValue) { return Get(key, defaultValue); }
+    public void SetPoint(string key, System.Drawing.Point value) { m_values[key] = value; }
+    public System.Drawing.Size GetSize(string key, System.Drawing.Size defaultValue) { return Get(key, defaultValue); }
+    public void SetSize(string key, System.Drawing.Size value) { m_values[key] = value; }
+    public Geometry.Point3d GetPoint3d(string key, Geometry.Point3d defaultValue) { return Get(key, defaultValue); }
+    public void SetPoint3d(string key, Geometry.Point3d value) { m_values[key] = value; }
+    public T GetEnumValue<T>(T defaultValue) where T : struct, IConvertible { return GetEnumValue(typeof(T).Name, defaultValue); }
+    public T GetEnumValue<T>(string key, T defaultValue) where T : struct, IConvertible
+    {
+      if (m_values.TryGetValue(key, out var v) && v is T t) return t;
+      if (v is string s && Enum.TryParse(s, out T parsed)) return parsed;
+      return defaultValue;
+    }
+    public bool TryGetEnumValue<T>(string key, out T value) where T : struct, IConvertible
+    {
+      value = default(T);
+      if (!m_values.TryGetValue(key, out var v)) return false;
+      if (v is T t) { value = t; return true; }
+      return v is string s && Enum.TryParse(s, out value);
+    }
+    public void SetEnumValue<T>(T value) where T : struct, IConvertible { SetEnumValue(typeof(T).Name, value); }
+    public void SetEnumValue<T>(string key, T value) where T : struct, IConvertible { m_values[key] = value; }
+  }
+}

@@ -1,0 +1,30 @@
+// Stand-in for the CAD host's file export plug-in base: the host writes a document through the
+// loaded export plug-in that offers the file's extension.
+using System.IO;
+using System.Linq;
+
+namespace Rhino.PlugIns
+{
+  public abstract class FileExportPlugIn : PlugIn
+  {
+    protected abstract FileTypeList AddFileTypes(FileIO.FileWriteOptions options);
+    protected abstract WriteFileResult WriteFile(string filename, int index, RhinoDoc doc, FileIO.FileWriteOptions options);
+
+    /// <summary>Called by the host's document: the first loaded export plug-in offering the extension writes the file.</summary>
+    internal static bool WriteDocument(RhinoDoc doc, string path, FileIO.FileWriteOptions options)
+    {
+      var extension = Path.GetExtension(path);
+      if (string.IsNullOrEmpty(extension)) return false;
+      foreach (var plugin in Loaded.OfType<FileExportPlugIn>().ToList())
+      {
+        int index = plugin.AddFileTypes(options).IndexOf(extension);
+        if (index < 0) continue;
+        var rc = plugin.WriteFile(path, index, doc, options);
+        RhinoApp.WriteLine("{0}: {1}", Path.GetFileName(path), rc);
+        return rc == WriteFileResult.Success;
+      }
+      RhinoApp.WriteLine("No export plug-in writes {0} files.", extension);
+      return false;
+    }
+  }
+}

@@ -1,0 +1,31 @@
+// Stand-in for the CAD host's list of file types a file plug-in offers.
+using System.Collections.Generic;
+
+namespace Rhino.PlugIns
+{
+  public class FileTypeList
+  {
+    readonly List<KeyValuePair<string, string[]>> m_types = new List<KeyValuePair<string, string[]>>();
+
+    public FileTypeList() { }
+    public FileTypeList(string description, string extension) { AddFileType(description, extension); }
+
+    public int AddFileType(string description, string extension) { return AddFileType(description, new[] { extension }); }
+    public int AddFileType(string description, IEnumerable<string> extensions)
+    {
+      var list = new List<string>();
+      foreach (var e in extensions) list.Add(e.TrimStart('*', '.').ToLowerInvariant());
+      m_types.Add(new KeyValuePair<string, string[]>(description, list.ToArray()));
+      return m_types.Count - 1;
+    }
+
+    /// <summary>The index of the type with the extension (".pdf" or "pdf"), or -1.</summary>
+    internal int IndexOf(string extension)
+    {
+      var ext = extension.TrimStart('.').ToLowerInvariant();
+      for (int i = 0; i < m_types.Count; i++)
+        if (System.Array.IndexOf(m_types[i].Value, ext) >= 0) return i;
+      return -1;
+    }
+  }
+}

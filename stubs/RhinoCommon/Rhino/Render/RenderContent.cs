@@ -1,0 +1,226 @@
+// Stand-in for the host's render content (materials, textures, environments): named fields and
+// child contents in named slots, kept in memory; XML holds the name, notes, tags and fields.
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Linq;
+using System.Xml.Linq;
+
+namespace Rhino.Render
+{
+  public abstract class RenderContent : IDisposable
+  {
+    public enum ChangeContexts { UI = 0, Drop = 1, AutoUI = 2, Program = 3, Ignore = 4, Tree = 5, Undo = 6, FieldInit = 7, Serialize = 8, RealTimeUI = 9 }
+
+    class Slot { public RenderContent Child; public bool On = true; public double Amount = 100.0; }
+    readonly Dictionary<string, Slot> m_slots = new Dictionary<string, Slot>(StringComparer.Ordinal);
+    int m_change_depth;
+    bool m_changed_while_open;
+
+    protected RenderContent()
+    {
+      Fields = new Fields.FieldDictionary { Owner = this };
+    }
+
+    public Guid Id { get; set; } = Guid.NewGuid();
+    public string Name { get; set; } = string.Empty;
+    public string Notes { get; set; } = string.Empty;
+    public string Tags { get; set; } = string.Empty;
+    public virtual Guid TypeId => GetType().GUID;
+    public virtual string TypeName => GetType().Name;
+    public virtual string TypeDescription => TypeName;
+    internal abstract string Kind { get; }
+    public string DisplayName => Name;
+    public Fields.FieldDictionary Fields { get; }
+
+    public RhinoDoc DocumentOwner { get; internal set; }
+    public RhinoDoc DocumentAssoc => DocumentOwner ?? Parent?.DocumentAssoc;
+    public RhinoDoc Document => DocumentAssoc;
+    public bool IsReference { get; internal set; }
+    public bool IsHiddenByAutoDelete { get; internal set; }
+    public bool IsDefaultInstance { get; internal set; }
+
+    public RenderContent Parent { get; private set; }
+    public RenderContent TopLevelParent => Parent == null ? this : Parent.TopLevelParent;
+    public RenderContent FirstChild => Parent == null && m_slots.Count == 0 ? null : m_slots.Values.Select(s => s.Child).FirstOrDefault(c => c != null);
+    public RenderContent NextSibling
+    {
+      get
+      {
+        if (Parent == null) return null;
+        var children = Parent.m_slots.Values.Select(s => s.Child).Where(c => c != null).ToList();
+        int i = children.IndexOf(this);
+        return i >= 0 && i + 1 < children.Count ? children[i + 1] : null;
+      }
+    }
+    public string ChildSlotName => Parent?.m_slots.FirstOrDefault(kv => kv.Value.Child == this).Key;
+    public RenderContent FindChild(string childSlotName) { return m_slots.TryGetValue(childSlotName ?? string.Empty, out var s) ? s.Child : null; }
+    public bool SetChild(RenderContent renderContent, string childSlotName) { return SetChild(renderContent, childSlotName, ChangeContexts.Program); }
+    public bool SetChild(RenderContent renderContent, string childSlotName, ChangeContexts changeContexts)
+    {
+      if (string.IsNullOrEmpty(childSlotName) || renderContent == this) return false;
+      if (renderContent != null && renderContent.Parent != null) return false;
+      var slot = GetSlot(childSlotName);
+      if (slot.Child != null) slot.Child.Parent = null;
+      slot.Child = renderContent;
+      if (renderContent != null) renderContent.Parent = this;
+      OnFieldChanged(changeContexts);
+      return true;
+    }
+    Slot GetSlot(string name) { if (!m_slots.TryGetValue(name, out var s)) m_slots[name] = s = new Slot(); return s; }
+    public bool ChildSlotOn(string childSlotName) { return m_slots.TryGetValue(childSlotName ?? string.Empty, out var s) && s.On && s.Child != null; }
+    public bool SetChildSlotOn(string childSlotName, bool bOn, ChangeContexts cc) { GetSlot(childSlotName).On = bOn; OnFieldChanged(cc); return true; }
+    public double ChildSlotAmount(string childSlotName) { return m_slots.TryGetValue(childSlotName ?? string.Empty, out var s) ? s.Amount : 100.0; }
+    public bool SetChildSlotAmount(string childSlotName, double amount, ChangeContexts cc) { GetSlot(childSlotName).Amount = amount; OnFieldChanged(cc); return true; }
+
+    public void BeginChange(ChangeContexts changeContext) { m_change_depth++; }
+    public bool EndChange()
+    {
+      if (m_change_depth == 0) return false;
+      if (--m_change_depth == 0 && m_changed_while_open) { m_changed_while_open = false; RaiseChanged(ChangeContexts.Program); }
+      return true;
+    }
+    internal void OnFieldChanged(ChangeContexts cc)
+    {
+      if (m_change_depth > 0) { m_changed_while_open = true; return; }
+      RaiseChanged(cc);
+    }
+    void RaiseChanged(ChangeContexts cc)
+    {
+      var top = TopLevelParent;
+      if (top.DocumentOwner != null) ContentChanged?.Invoke(top, new RenderContentChangedEventArgs(top, cc));
+    }
+
+    public static event EventHandler<RenderContentChangedEventArgs> ContentChanged;
+    public static event EventHandler<RenderContentEventArgs> ContentAdded;
+    public static event EventHandler<RenderContentEventArgs> ContentDeleted;
+    public static event EventHandler<RenderContentEventArgs> ContentReplaced;
+    internal static void RaiseAdded(RenderContent c) { ContentAdded?.Invoke(c, new RenderContentEventArgs(c)); }
+    internal static void RaiseDeleted(RenderContent c) { ContentDeleted?.Invoke(c, new RenderContentEventArgs(c)); }
+    internal static void RaiseReplaced(RenderContent c) { ContentReplaced?.Invoke(c, new RenderContentEventArgs(c)); }
+
+    internal abstract RenderContent CreateEmpty();
+
+    /// <summary>A free copy with a new id: fields, slots and children are copied.</summary>
+    public RenderContent MakeCopy()
+    {
+      var copy = CreateEmpty();
+      copy.Name = Name; copy.Notes = Notes; copy.Tags = Tags;
+      copy.Fields.CopyFrom(Fields);
+      foreach (var kv in m_slots)
+      {
+        var s = copy.GetSlot(kv.Key);
+        s.On = kv.Value.On; s.Amount = kv.Value.Amount;
+        if (kv.Value.Child != null) { s.Child = kv.Value.Child.MakeCopy(); s.Child.Parent = copy; }
+      }
+      return copy;
+    }
+
+    /// <summary>The content as XML: kind, type, name, notes, tags, fields and children.</summary>
+    public string Xml => ToXml().ToString();
+    XElement ToXml()
+    {
+      var e = new XElement(Kind, new XAttribute("type-id", TypeId), new XAttribute("instance-id", Id), new XAttribute("name", Name ?? ""),
+        new XAttribute("notes", Notes ?? ""), new XAttribute("tags", Tags ?? ""));
+      foreach (var f in Fields)
+      {
+        var v = f.ValueAsObject();
+        e.Add(new XElement("field", new XAttribute("name", f.Name), new XAttribute("type", v?.GetType().Name ?? "null"), FormatValue(v)));
+      }
+      foreach (var kv in m_slots)
+      {
+        var slot = new XElement("slot", new XAttribute("name", kv.Key), new XAttribute("on", kv.Value.On), new XAttribute("amount", kv.Value.Amount.ToString("R", CultureInfo.InvariantCulture)));
+        if (kv.Value.Child != null) slot.Add(kv.Value.Child.ToXml());
+        e.Add(slot);
+      }
+      return e;
+    }
+    static string FormatValue(object v)
+    {
+      switch (v)
+      {
+        case null: return "";
+        case Display.Color4f c: return string.Join(",", c.R.ToString("R", CultureInfo.InvariantCulture), c.G.ToString("R", CultureInfo.InvariantCulture), c.B.ToString("R", CultureInfo.InvariantCulture), c.A.ToString("R", CultureInfo.InvariantCulture));
+        case double d: return d.ToString("R", CultureInfo.InvariantCulture);
+        case float f: return f.ToString("R", CultureInfo.InvariantCulture);
+        default: return Convert.ToString(v, CultureInfo.InvariantCulture);
+      }
+    }
+    static object ParseValue(string type, string text)
+    {
+      var inv = CultureInfo.InvariantCulture;
+      switch (type)
+      {
+        case "Boolean": return bool.Parse(text);
+        case "Int32": return int.Parse(text, inv);
+        case "Single": return float.Parse(text, inv);
+        case "Double": return double.Parse(text, inv);
+        case "Guid": return Guid.Parse(text);
+        case "Color4f":
+          var p = text.Split(',').Select(s => float.Parse(s, inv)).ToArray();
+          return new Display.Color4f(p[0], p[1], p[2], p[3]);
+        default: return text;
+      }
+    }
+    static RenderContent FromXml(XElement e)
+    {
+      RenderContent c;
+      switch (e.Name.LocalName)
+      {
+        case "material": c = new BasicRenderMaterial(); break;
+        case "texture": c = new BasicRenderTexture(); break;
+        case "environment": c = new BasicRenderEnvironment(); break;
+        default: return null;
+      }
+      c.Name = (string)e.Attribute("name") ?? ""; c.Notes = (string)e.Attribute("notes") ?? ""; c.Tags = (string)e.Attribute("tags") ?? "";
+      foreach (var f in e.Elements("field"))
+      {
+        var v = ParseValue((string)f.Attribute("type"), f.Value);
+        c.Fields.SetFromXml((string)f.Attribute("name"), v);
+      }
+      foreach (var s in e.Elements("slot"))
+      {
+        var slot = c.GetSlot((string)s.Attribute("name"));
+        slot.On = (bool?)s.Attribute("on") ?? true;
+        slot.Amount = double.Parse((string)s.Attribute("amount") ?? "100", CultureInfo.InvariantCulture);
+        var child = s.Elements().FirstOrDefault();
+        if (child != null) { slot.Child = FromXml(child); if (slot.Child != null) slot.Child.Parent = c; }
+      }
+      return c;
+    }
+    public static RenderContent FromXml(string xml) { return FromXml(xml, null); }
+    public static RenderContent FromXml(string xml, RhinoDoc doc)
+    {
+      if (string.IsNullOrEmpty(xml)) return null;
+      try { return FromXml(XElement.Parse(xml)); }
+      catch (System.Xml.XmlException) { return null; }
+    }
+    /// <summary>Loads content saved as XML by this program; other file formats are not read.</summary>
+    public static RenderContent LoadFromFile(string filename)
+    {
+      if (!System.IO.File.Exists(filename)) return null;
+      return FromXml(System.IO.File.ReadAllText(filename));
+    }
+
+    /// <summary>The content with the id in the document's material, texture and environment tables, children included.</summary>
+    public static RenderContent FromId(RhinoDoc document, Guid id)
+    {
+      var docs = document != null ? new[] { document } : new RhinoDoc[0];
+      foreach (var d in docs)
+      {
+        IEnumerable<RenderContent> all = d.RenderMaterials.Cast<RenderContent>().Concat(d.RenderTextures).Concat(d.RenderEnvironments);
+        foreach (var c in all) { var found = c.FindById(id); if (found != null) return found; }
+      }
+      return null;
+    }
+    RenderContent FindById(Guid id)
+    {
+      if (Id == id) return this;
+      foreach (var s in m_slots.Values) { var f = s.Child?.FindById(id); if (f != null) return f; }
+      return null;
+    }
+
+    public virtual void Dispose() { }
+    public override string ToString() { return Name; }
+  }
+}

@@ -1,0 +1,48 @@
+// Stand-in for the host's document render settings: sun, skylight, ground plane and environments.
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+
+namespace Rhino.Render
+{
+  public class RenderSettings : Runtime.CommonObject
+  {
+    public enum EnvironmentUsage { Background = 0, Reflection = 1, Skylighting = 2 }
+    public enum EnvironmentPurpose { Standard = 0, ForBackground = 1, ForReflectionAndRefraction = 2, ForLighting = 3 }
+
+    readonly RhinoDoc m_doc;
+    readonly Dictionary<EnvironmentUsage, Guid> m_environment_ids = new Dictionary<EnvironmentUsage, Guid>();
+    readonly Dictionary<EnvironmentUsage, bool> m_environment_overrides = new Dictionary<EnvironmentUsage, bool>();
+
+    public RenderSettings() { }
+    internal RenderSettings(RhinoDoc doc) { m_doc = doc; }
+
+    public Sun Sun { get; } = new Sun();
+    public Skylight Skylight { get; } = new Skylight();
+    public GroundPlane GroundPlane { get; } = new GroundPlane();
+    public Color AmbientLight { get; set; } = Color.Black;
+    public Color BackgroundColorTop { get; set; } = Color.White;
+    public Color BackgroundColorBottom { get; set; } = Color.White;
+    public Size ImageSize { get; set; } = new Size(640, 480);
+    public int ImageDpi { get; set; } = 72;
+    public bool UseViewportSize { get; set; } = true;
+    public bool UseHiddenLights { get; set; }
+    public bool ScaleBackgroundToFit { get; set; }
+    public bool TransparentBackground { get; set; }
+    public string NamedView { get; set; }
+    public string Snapshot { get; set; }
+    public string SpecificViewport { get; set; }
+
+    public Guid RenderEnvironmentId(EnvironmentUsage usage) { return m_environment_ids.TryGetValue(usage, out var id) ? id : Guid.Empty; }
+    public void SetRenderEnvironmentId(EnvironmentUsage usage, Guid id) { m_environment_ids[usage] = id; }
+    public bool RenderEnvironmentOverride(EnvironmentUsage usage) { return m_environment_overrides.TryGetValue(usage, out var on) && on; }
+    public void SetRenderEnvironmentOverride(EnvironmentUsage usage, bool on) { m_environment_overrides[usage] = on; }
+    /// <summary>The environment used for the purpose: the overriding one when set, else none.</summary>
+    public RenderEnvironment RenderEnvironment(EnvironmentUsage usage, EnvironmentPurpose purpose)
+    {
+      var id = RenderEnvironmentId(usage);
+      if (id == Guid.Empty || m_doc == null) return null;
+      return m_doc.RenderEnvironments.Find(id);
+    }
+  }
+}

@@ -1,0 +1,54 @@
+// Stand-in for the CAD host's runtime utilities: exception reports go to the console.
+using System;
+
+namespace Rhino.Runtime
+{
+  public static class HostUtils
+  {
+    public static void ExceptionReport(Exception ex)
+    {
+      ExceptionReport(null, ex);
+    }
+
+    public static void ExceptionReport(string source, Exception ex)
+    {
+      if (ex == null) return;
+      Console.WriteLine(string.IsNullOrEmpty(source) ? "Exception: {1}" : "Exception ({0}): {1}", source, ex);
+    }
+
+    public static bool RunningOnWindows => Environment.OSVersion.Platform == PlatformID.Win32NT;
+    public static bool RunningOnOSX => false;
+    public static bool RunningOnLinux => !RunningOnWindows;
+    public static bool RunningInDarkMode => false;
+    public static bool RunningInMono => Type.GetType("Mono.Runtime") != null;
+
+    static readonly System.Collections.Generic.Dictionary<string, EventHandler<NamedParametersEventArgs>> s_named_callbacks =
+      new System.Collections.Generic.Dictionary<string, EventHandler<NamedParametersEventArgs>>(StringComparer.Ordinal);
+
+    /// <summary>Registers a callback that the host or other code runs by name.</summary>
+    public static void RegisterNamedCallback(string name, EventHandler<NamedParametersEventArgs> callback) { s_named_callbacks[name] = callback; }
+    public static void RemoveNamedCallback(string name) { s_named_callbacks.Remove(name); }
+    /// <summary>Runs the callback registered under the name; false when there is none.</summary>
+    public static bool ExecuteNamedCallback(string name, NamedParametersEventArgs args)
+    {
+      if (!s_named_callbacks.TryGetValue(name, out var callback)) return false;
+      callback(null, args ?? new NamedParametersEventArgs());
+      return true;
+    }
+    public static void DebugString(string msg) { System.Diagnostics.Debug.WriteLine(msg); }
+    public static void DebugString(string format, params object[] args) { System.Diagnostics.Debug.WriteLine(string.Format(format, args)); }
+    public static void LogDebugEvent(string message) { System.Diagnostics.Debug.WriteLine(message); }
+    public static bool RunningOnServer => false;
+    public static string DeviceName => Environment.MachineName;
+    /// <summary>This computer's id: the same on every run.</summary>
+    public static Guid DeviceId
+    {
+      get
+      {
+        using (var md5 = System.Security.Cryptography.MD5.Create())
+          return new Guid(md5.ComputeHash(System.Text.Encoding.UTF8.GetBytes(Environment.MachineName)));
+      }
+    }
+    public static System.Reflection.Assembly LoadAssemblyFrom(string path) { return System.Reflection.Assembly.LoadFrom(path); }
+  }
+}

@@ -1,0 +1,101 @@
+// Stand-in for the host's dock panel registry: registered panel types are created when opened
+// (one instance per document for per-document panels) and told when they are shown or hidden.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace Rhino.UI
+{
+  public static class Panels
+  {
+    class Registration
+    {
+      public PlugIns.PlugIn PlugIn; public Type Type; public string Caption; public PanelType Kind;
+      public readonly Dictionary<uint, object> Instances = new Dictionary<uint, object>();
+      public readonly HashSet<uint> Visible = new HashSet<uint>();
+    }
+    static readonly Dictionary<Guid, Registration> s_panels = new Dictionary<Guid, Registration>();
+
+    /// <summary>Raised when a panel is shown, with the panel's id.</summary>
+    public static event EventHandler<PanelEventArgs> Show;
+    public static event EventHandler<PanelEventArgs> Closed;
+
+    static Guid PanelId(Type type)
+    {
+      var attr = (System.Runtime.InteropServices.GuidAttribute)Attribute.GetCustomAttribute(type, typeof(System.Runtime.InteropServices.GuidAttribute));
+      return attr == null ? type.GUID : new Guid(attr.Value);
+    }
+
+    public static void RegisterPanel(PlugIns.PlugIn plugIn, Type panelType, string caption, System.Drawing.Icon icon) { RegisterPanel(plugIn, panelType, caption, icon, PanelType.PerDoc); }
+    public static void RegisterPanel(PlugIns.PlugIn plugIn, Type panelType, string caption, System.Drawing.Icon icon, PanelType panelType1)
+    {
+      if (panelType == null) throw new ArgumentNullException(nameof(panelType));
+      s_panels[PanelId(panelType)] = new Registration { PlugIn = plugIn, Type = panelType, Caption = caption, Kind = panelType1 };
+    }
+    public static void RegisterPanel(PlugIns.PlugIn plugIn, Type panelType, string caption, System.Reflection.Assembly iconAssembly, string iconResourceId, PanelType panelType1)
+    {
+      RegisterPanel(plugIn, panelType, caption, (System.Drawing.Icon)null, panelType1);
+    }
+    public static void RegisterPanel(PlugIns.PlugIn plugIn, Type panelType, string caption, System.Drawing.Icon icon, string svgResourceId) { RegisterPanel(plugIn, panelType, caption, icon, PanelType.PerDoc); }
+    public static void RegisterPanel(PlugIns.PlugIn plugIn, Type panelType, string caption, System.Drawing.Icon icon, string svgResourceId, PanelType panelType1) { RegisterPanel(plugIn, panelType, caption, icon, panelType1); }
+
+    public static bool IsPanelRegistered(Guid panelId) { return s_panels.ContainsKey(panelId); }
+    public static string GetCaption(Guid panelId) { return s_panels.TryGetValue(panelId, out var r) ? r.Caption : null; }
+    public static Guid[] GetOpenPanelIds() { return s_panels.Where(kv => kv.Value.Visible.Count > 0).Select(kv => kv.Key).ToArray(); }
+
+    static uint ActiveDocSerial(Registration r) { return r.Kind == PanelType.System ? 0 : RhinoDoc.ActiveDoc.RuntimeSerialNumber; }
+
+    /// <summary>The panel object for the active document, created on first use.</summary>
+    public static object GetPanel(Guid panelId) { return GetPanel(panelId, RhinoDoc.ActiveDoc.RuntimeSerialNumber); }
+    public static object GetPanel(Guid panelId, uint documentSerialNumber)
+    {
+      if (!s_panels.TryGetValue(panelId, out var r)) return null;
+      uint sn = r.Kind == PanelType.System ? 0 : documentSerialNumber;
+      if (!r.Instances.TryGetValue(sn, out var panel))
+      {
+        var ctor = r.Type.GetConstructor(new[] { typeof(uint) });
+        panel = ctor != null ? ctor.Invoke(new object[] { documentSerialNumber }) : Activator.CreateInstance(r.Type, true);
+        r.Instances[sn] = panel;
+      }
+      return panel;
+    }
+    public static T GetPanel<T>(uint documentSerialNumber) where T : class { return GetPanel(PanelId(typeof(T)), documentSerialNumber) as T; }
+    public static T GetPanel<T>(RhinoDoc doc) where T : class { return GetPanel<T>(doc?.RuntimeSerialNumber ?? 0); }
+
+    public static void OpenPanel(Guid panelId) { OpenPanel(panelId, true); }
+    public static void OpenPanel(Guid panelId, bool makeSelectedPanel)
+    {
+      if (!s_panels.TryGetValue(panelId, out var r)) return;
+      uint sn = ActiveDocSerial(r);
+      var panel = GetPanel(panelId, RhinoDoc.ActiveDoc.RuntimeSerialNumber);
+      if (r.Visible.Add(sn))
+      {
+        (panel as IPanel)?.PanelShown(RhinoDoc.ActiveDoc.RuntimeSerialNumber, ShowPanelReason.Show);
+        Show?.Invoke(null, new PanelEventArgs(panelId, RhinoDoc.ActiveDoc.RuntimeSerialNumber));
+      }
+    }
+    public static Guid OpenPanel(Guid dockBarId, Guid panelId, bool makeSelectedPanel) { OpenPanel(panelId, makeSelectedPanel); return dockBarId; }
+    public static void OpenPanel(Type panelType) { OpenPanel(PanelId(panelType)); }
+    public static Guid PanelDockBar(Guid panelId) { return IsPanelVisible(panelId) ? panelId : Guid.Empty; }
+
+    public static void ClosePanel(Guid panelId)
+    {
+      if (!s_panels.TryGetValue(panelId, out var r)) return;
+      uint sn = ActiveDocSerial(r);
+      if (r.Visible.Remove(sn) && r.Instances.TryGetValue(sn, out var panel))
+      {
+        (panel as IPanel)?.PanelHidden(RhinoDoc.ActiveDoc.RuntimeSerialNumber, ShowPanelReason.Hide);
+        Closed?.Invoke(null, new PanelEventArgs(panelId, RhinoDoc.ActiveDoc.RuntimeSerialNumber));
+      }
+    }
+    public static void ClosePanel(Type panelType) { ClosePanel(PanelId(panelType)); }
+    public static bool IsPanelVisible(Guid panelId) { return IsPanelVisible(panelId, false); }
+    public static bool IsPanelVisible(Guid panelId, bool isSelectedTab)
+    {
+      return s_panels.TryGetValue(panelId, out var r) && r.Visible.Contains(ActiveDocSerial(r));
+    }
+    public static bool IsPanelVisible(Type panelType) { return IsPanelVisible(PanelId(panelType)); }
+    public static void ChangePanelIcon(Type panelType, System.Drawing.Icon icon) { }
+    public static void ChangePanelIcon(Type panelType, string iconFullPath) { }
+  }
+}

@@ -1,0 +1,9 @@
+// Stand-in for the host's Rhino.UI.ShowMessageButton: the buttons a host message box offers.
+namespace Rhino.UI
+{
+  public enum ShowMessageButton
+  {
+    OK = 0,
+    OKCancel = 1,
+  }
+}

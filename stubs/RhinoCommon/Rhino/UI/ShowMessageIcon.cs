@@ -1,0 +1,10 @@
+// Stand-in for the host's Rhino.UI.ShowMessageIcon: the icon of a host message box.
+namespace Rhino.UI
+{
+  public enum ShowMessageIcon
+  {
+    None = 0,
+    Error = 16,
+    Information = 64,
+  }
+}

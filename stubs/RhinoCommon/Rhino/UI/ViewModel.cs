@@ -1,0 +1,40 @@
+// Stand-in for the host's view-model base: property change notification.
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Runtime.CompilerServices;
+
+namespace Rhino.UI
+{
+  public class ViewModel : INotifyPropertyChanged
+  {
+    public event PropertyChangedEventHandler PropertyChanged;
+    protected virtual void RaisePropertyChanged([CallerMemberName] string propertyName = null)
+    {
+      PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(propertyName));
+    }
+    protected void OnPropertyChanged([CallerMemberName] string propertyName = null) { RaisePropertyChanged(propertyName); }
+    protected bool SetProperty<T>(T value, ref T field, [CallerMemberName] string propertyName = null)
+    {
+      if (EqualityComparer<T>.Default.Equals(field, value)) return false;
+      field = value;
+      RaisePropertyChanged(propertyName);
+      return true;
+    }
+    protected bool SetProperty<T>(T currentValue, T newValue, System.Action<T> setter, [CallerMemberName] string propertyName = null)
+    {
+      if (EqualityComparer<T>.Default.Equals(currentValue, newValue)) return false;
+      setter(newValue);
+      RaisePropertyChanged(propertyName);
+      return true;
+    }
+
+    // units used by unit-parsing controls bound to this view model
+    public UnitSystem UnitSystem { get; set; } = UnitSystem.Millimeters;
+    public int DistanceDisplayPrecision { get; set; } = 3;
+    public void UnitsDistanceDisplayAndPrecisionFromDoc(RhinoDoc doc)
+    {
+      if (doc == null) return;
+      UnitSystem = doc.ModelUnitSystem;
+    }
+  }
+}

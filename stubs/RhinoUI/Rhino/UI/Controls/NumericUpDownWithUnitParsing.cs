@@ -1,0 +1,16 @@
+// Stand-in for the host's number box that reads numbers with units: an Eto numeric stepper.
+using System;
+using Eto.Forms;
+
+namespace Rhino.UI.Controls
+{
+  public class NumericUpDownWithUnitParsing : NumericStepper
+  {
+    public NumericUpDownWithUnitParsing() : this(false) { }
+    public NumericUpDownWithUnitParsing(bool snapForSizingMode) { MinValue = double.MinValue; MaxValue = double.MaxValue; }
+    public NumericUpDownWithUnitParsingUpdateMode ValueUpdateMode { get; set; } = NumericUpDownWithUnitParsingUpdateMode.OnValid;
+    public bool IsValid => !double.IsNaN(Value);
+    public UnitSystem UnitSystem { get; set; } = UnitSystem.None;
+    public void UseViewModelUnits(ViewModel viewModel) { if (viewModel != null) UnitSystem = viewModel.UnitSystem; }
+  }
+}

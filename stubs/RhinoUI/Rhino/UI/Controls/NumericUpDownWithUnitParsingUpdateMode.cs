@@ -1,0 +1,18 @@
+// Stand-in for the host's update modes of its unit-parsing number box.
+using System;
+
+namespace Rhino.UI.Controls
+{
+  [Flags]
+  public enum NumericUpDownWithUnitParsingUpdateMode
+  {
+    None = 0,
+    Immediate = 1,
+    OnValid = 2,
+    FocusLost = 4,
+    ValueEdit = 8,
+    FocusLost_ValueEdit = 12,
+    Clicked = 16,
+    Custom = 32
+  }
+}

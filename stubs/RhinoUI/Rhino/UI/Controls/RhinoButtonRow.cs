@@ -1,0 +1,21 @@
+// Stand-in for the host's row of dialog buttons.
+using System;
+using Eto.Forms;
+
+namespace Rhino.UI.Controls
+{
+  public class RhinoButtonRow : Panel
+  {
+    readonly StackLayout m_stack = new StackLayout { Orientation = Orientation.Horizontal, Spacing = 4 };
+    public RhinoButtonRow() { Content = m_stack; }
+    public Button AddButton(string text, EventHandler<EventArgs> click)
+    {
+      var b = new Button { Text = text };
+      if (click != null) b.Click += click;
+      m_stack.Items.Add(b);
+      return b;
+    }
+    public Button AddButton(string text) { return AddButton(text, null); }
+    public void AddControl(Control control) { m_stack.Items.Add(control); }
+  }
+}

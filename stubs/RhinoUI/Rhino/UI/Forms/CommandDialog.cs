@@ -1,0 +1,34 @@
+// Stand-in for the host's modal command dialog: an Eto dialog with OK/Cancel (and Help) buttons
+// whose result is a command result; Cancel unless the buttons set it.
+using System;
+using Eto.Drawing;
+using Eto.Forms;
+using Rhino.Commands;
+
+namespace Rhino.UI.Forms
+{
+  public class CommandDialog : Dialog<Result>
+  {
+    readonly Button m_ok, m_cancel, m_help;
+    public CommandDialog()
+    {
+      Result = Result.Cancel;
+      m_ok = new Button { Text = "OK" };
+      m_cancel = new Button { Text = "Cancel" };
+      m_help = new Button { Text = "Help" };
+      m_ok.Click += (s, e) => { Result = Result.Success; Close(Result); };
+      m_cancel.Click += (s, e) => { Result = Result.Cancel; Close(Result); };
+      m_help.Click += (s, e) => HelpButtonClick?.Invoke(this, EventArgs.Empty);
+      DefaultButton = m_ok;
+      AbortButton = m_cancel;
+    }
+    public bool ShowButtons { get; set; } = true;
+    public bool ShowHelpButton { get; set; }
+    public bool FocusDefaultButtonOnLoad { get; set; } = true;
+    public event EventHandler HelpButtonClick;
+    public Button OkButton => m_ok;
+    public Button CancelButton => m_cancel;
+    public Button HelpButton => m_help;
+    public void SetDialogResult(Result result) { Result = result; }
+  }
+}
