@@ -11,7 +11,6 @@ using Rhino.UI;
 using Rhino.UI.Controls;
 using Rhino.UI.Forms;
 using Rhino.UI.ObjectProperties;
-using Rhino.UI.OptionsPage;
 using Rhino.UI.ViewModels;
 
 using System;
@@ -24,11 +23,6 @@ using Commands.Commands;
 using Commands.Commands.Alerter;
 using Commands.Commands.Calc;
 using Commands.Commands.Calc.Views;
-using Commands.Commands.Layout;
-using Commands.Commands.RebuildCurve;
-using Commands.Commands.Dimensions;
-using Commands.Commands.Solar;
-using Commands.Commands.Stair;
 using Commands.Properties;
 using Commands.UI;
 using Commands.UI.AnnotationStyles;
@@ -44,12 +38,10 @@ using Commands.UI.ThicknessAnalysis;
 using Commands.UI.ZebraAnalysis;
 using Commands.UI.DocumentProperties;
 using Rhino;
-using Rhino.Render.ChangeQueue;
 using Rhino.UI.Internal;
 using Rhino.UI.Internal.OptionsPages;
 using Rhino.Resources;
-using Rhino.UI.Internal.OptionsPages.ModelingAids;
-using Rhino.UI.RenderingContent;
+using PackageManager = Commands.Commands.PackageManager;
 
 namespace Commands
 {
@@ -99,14 +91,14 @@ namespace Commands
     public static Icon GetIcon(string resourceName)
     {
       string newName = "Rhino.UI.Resources." + resourceName;
-      var assemblyWhereIconResourceExists = typeof(Rhino.Resources.Assets).Assembly;
+      var assemblyWhereIconResourceExists = typeof(Rhino.Resources.Assets.Rhino.Eto.Icons).Assembly;
       return Rhino.UI.DrawingUtilities.IconFromResource(newName, assemblyWhereIconResourceExists);
     }
 
     public static Image GetImage(string resourceName)
     {
       string newName = "Rhino.UI.Resources." + resourceName;
-      var assemblyWhereIconResourceExists = typeof(Rhino.Resources.Assets).Assembly;
+      var assemblyWhereIconResourceExists = typeof(Rhino.Resources.Assets.Rhino.Eto.Icons).Assembly;
       return Rhino.UI.DrawingUtilities.ImageFromResource(newName, assemblyWhereIconResourceExists);
     }
 
@@ -293,7 +285,7 @@ namespace Commands
       public override string EnglishPageTitle => "TestObjectPropertiesPage";
       public override Icon PageIcon(Size sizeInPixels)
       {
-        return DrawingUtilities.IconFromResource("Rhino.UI.Resources.test-resolution.ico", sizeInPixels, assembly: typeof(Rhino.Resources.Assets).Assembly);
+        return DrawingUtilities.IconFromResource("Rhino.UI.Resources.test-resolution.ico", sizeInPixels, assembly: typeof(Rhino.Resources.Assets.Rhino.Eto.Icons).Assembly);
       }
 
       public override bool ShouldDisplay(ObjectPropertiesPageEventArgs e)

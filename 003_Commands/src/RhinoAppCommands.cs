@@ -24,8 +24,8 @@ namespace Commands
 		/// Native code keeps these delegates as callbacks, so each instance must stay referenced
 		/// while it may be called; otherwise the garbage collector can free it.
 		/// </summary>
-		[DllImport("rhcommon_c", CallingConvention = CallingConvention.Cdecl)]
-		internal static extern void CRhCmnCommandsCallbacks_SetHooks(ShowBlockProperties.ShowBlockPropertiesCallback blockProperties, InsertCommand.DropFileOnRhinoCallback dropFileOnRhino, InsertCommand.GetBlockAttributeValuesCallback getBlockAttributeValues, InsertCommand.SetBlockAttributeValuesCallback setBlockAttributeValues, CommandsPlugIn.GetTextFieldCallback getTextField, UI.AnnotationStyles.StyleOptionsDialogPage.IsAnnotationStylePageDelegate isAnnotationStylePage);
+		internal static void CRhCmnCommandsCallbacks_SetHooks(ShowBlockProperties.ShowBlockPropertiesCallback blockProperties, InsertCommand.DropFileOnRhinoCallback dropFileOnRhino, InsertCommand.GetBlockAttributeValuesCallback getBlockAttributeValues, InsertCommand.SetBlockAttributeValuesCallback setBlockAttributeValues, CommandsPlugIn.GetTextFieldCallback getTextField, UI.AnnotationStyles.StyleOptionsDialogPage.IsAnnotationStylePageDelegate isAnnotationStylePage)
+			=> UnsafeNativeMethods.CRhCmnCommandsCallbacks_SetHooks(blockProperties, dropFileOnRhino, getBlockAttributeValues, setBlockAttributeValues, getTextField, isAnnotationStylePage);
 
 		/// <summary>
 		/// The bool is marshalled as one byte to match the native signature; proc is passed through

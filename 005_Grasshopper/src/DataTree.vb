@@ -626,7 +626,7 @@ Namespace Grasshopper
     '''   The items are ordered by path and order of insertion.
     ''' </summary>
     ''' <returns>A list containing all the items in the tree.</returns>
-    Public Function AllData() As List(Of T) Implements IGH_DataTree.AllData
+    Public Function AllData() As List(Of T)
       ' The capacity is preset to the total count so the result never regrows, at the cost of an
       ' extra pass over all branches.
       Dim data As New List(Of T)(Me.DataCount)

@@ -75,6 +75,38 @@ namespace Rhino.Runtime.Code.Serialization.Json
       public PrimWriter(JsonStreamWriter writer) : base(writer)
       {
       }
+
+      public void Write(T value)
+      {
+        var type = typeof(T);
+
+        // The same string forms as the array writer below.
+        if (type.IsEnum)
+        {
+          m_writer.WriteEnumValue(value);
+          return;
+        }
+
+        if (value is Guid guid)
+        {
+          m_writer.WriteGuidValue(guid);
+          return;
+        }
+
+        if (value is Uri uri)
+        {
+          m_writer.WriteUriValue(uri);
+          return;
+        }
+
+        if (typeof(DateTime).IsAssignableFrom(type) || typeof(Version).IsAssignableFrom(type))
+        {
+          m_writer.WriteReprValue(value);
+          return;
+        }
+
+        m_writer.WriteValue(value);
+      }
     }
 
     protected class PrimArrayWriter<T> : ProxyWriter<JsonStreamWriter>, IPrimArrayWriter<T>

@@ -28,6 +28,81 @@ namespace GhPython.MacForms
         private RadioButtonList useRadioButtonList;
 
         private FindAndReplaceViewModel Vm => DataContext as FindAndReplaceViewModel;
+
+        /// <summary>
+        /// A find and replace window over the text of an editor: typing the search finds every
+        /// match, Find selects the next (or previous) one, Replace replaces the selected match or,
+        /// with Replace All, every match.
+        /// </summary>
+        public FindAndReplaceForm(EdEditor editor)
+        {
+            Title = "Find and Replace";
+            Resizable = true;
+            DataContext = new FindAndReplaceViewModel(
+                editor.FindMatchesAsync,
+                editor.FindNextMatchAsync,
+                editor.FindPreviousMatchAsync,
+                editor.ReplaceFindMatchesAsync,
+                editor.ReplaceFindMatchAsync,
+                editor.ClearFindMatchesAsync)
+            { ButtonHeight = 24 };
+
+            findText = new TextArea { ID = "findText", AcceptsReturn = false, Wrap = false };
+            findBtn = new Button { ID = "findBtn", Text = "Find" };
+            hitsLbl = new Label { ID = "hitsLbl" };
+            replaceText = new TextArea { ID = "replaceText", AcceptsReturn = false, Wrap = false };
+            replaceBtn = new Button { ID = "replaceBtn", Text = "Replace", Enabled = false };
+            replaceAllChk = new CheckBox { ID = "replaceAllChk", Text = "Replace all" };
+            directionRadioButtonList = new RadioButtonList { ID = "directionRadioButtonList", Items = { "Previous", "Next" }, SelectedIndex = Vm.SearchDirection };
+            matchWholeWordChk = new CheckBox { ID = "matchWholeWordChk", Text = "Match whole word" };
+            matchCaseChk = new CheckBox { ID = "matchCaseChk", Text = "Match case" };
+            multilineChk = new CheckBox { ID = "multilineChk", Text = "Multiline" };
+            useRadioButtonList = new RadioButtonList { ID = "useRadioButtonList", Items = { "Text", "Regular expression" }, SelectedIndex = Vm.TextOrRegex };
+
+            findText.TextChanged += async (s, e) =>
+            {
+                Vm.SearchText = findText.Text ?? "";
+                await Vm.FindInAllAsync();
+            };
+            replaceText.TextChanged += (s, e) => Vm.ReplacementText = replaceText.Text ?? "";
+            findBtn.Click += async (s, e) => await Vm.FindNextOrPreviousMatch();
+            replaceBtn.Click += async (s, e) => await Vm.ReplaceAsync();
+            replaceAllChk.CheckedChanged += (s, e) => Vm.ReplaceAll = replaceAllChk.Checked == true;
+            directionRadioButtonList.SelectedIndexChanged += (s, e) => Vm.SearchDirection = directionRadioButtonList.SelectedIndex;
+            matchWholeWordChk.CheckedChanged += (s, e) => Vm.MatchWholeWord = matchWholeWordChk.Checked == true;
+            matchCaseChk.CheckedChanged += (s, e) => Vm.MatchCase = matchCaseChk.Checked == true;
+            multilineChk.CheckedChanged += (s, e) => Vm.Multiline = multilineChk.Checked == true;
+            useRadioButtonList.SelectedIndexChanged += (s, e) => Vm.TextOrRegex = useRadioButtonList.SelectedIndex;
+
+            Vm.PropertyChanged += (s, e) =>
+            {
+                hitsLbl.Text = Vm.MatchCountText;
+                replaceBtn.Enabled = Vm.MatchesExistAndSearchTextNotEqualReplacementText;
+                findText.Height = replaceText.Height = Vm.TextControlHeight;
+            };
+            findText.Height = replaceText.Height = Vm.TextControlHeight;
+
+            Content = new TableLayout
+            {
+                Padding = 8,
+                Spacing = new Size(6, 6),
+                Rows =
+                {
+                    new TableRow(new Label { Text = "Find" }, new TableCell(findText, true), findBtn, hitsLbl),
+                    new TableRow(new Label { Text = "Replace" }, new TableCell(replaceText, true), replaceBtn, replaceAllChk),
+                    new TableRow(null, new StackLayout
+                    {
+                        Orientation = Orientation.Horizontal,
+                        Spacing = 6,
+                        Items = { directionRadioButtonList, useRadioButtonList, matchCaseChk, matchWholeWordChk, multilineChk }
+                    }),
+                    null
+                }
+            };
+
+            // Leaving the window takes the match highlights away from the editor.
+            Closed += (s, e) => Vm.ClearAllHits();
+        }
     }
 
     internal class FindAndReplaceViewModel : INotifyPropertyChanged

@@ -73,11 +73,30 @@ namespace Host
     {
       var types = ExportedTypes(assembly);
       Rhino.PlugIns.PlugIn plugin = null;
+      // The plug-in's commands are made before it loads (it may look them up then), with the
+      // dynamic ones it registers from CreateCommands.
+      var created = new Dictionary<Rhino.Commands.Command, Type>();
       foreach (var type in types.Where(t => IsCreatable(t, typeof(Rhino.PlugIns.PlugIn))))
       {
         try
         {
           plugin = (Rhino.PlugIns.PlugIn)Activator.CreateInstance(type);
+          foreach (var commandType in types.Where(t => IsCreatable(t, typeof(Rhino.Commands.Command))))
+          {
+            try
+            {
+              var command = (Rhino.Commands.Command)Activator.CreateInstance(commandType);
+              command.PlugIn = plugin;
+              created.Add(command, commandType);
+            }
+            catch (Exception ex)
+            {
+              log.WriteLine("Command {0} failed to load: {1}", commandType.FullName, Inner(ex).Message);
+            }
+          }
+          plugin.RunCreateCommands();
+          foreach (var command in plugin.GetCommands().Where(c => !created.ContainsKey(c)))
+            created.Add(command, command.GetType());
           string message = null;
           var rc = plugin.Load(ref message);
           log.WriteLine("Plug-in {0} ({1}): {2}", type.FullName, assembly.GetName().Name, rc);
@@ -108,7 +127,18 @@ namespace Host
           return;
         }
       }
-      foreach (var type in types.Where(t => IsCreatable(t, typeof(Rhino.Commands.Command))))
+      if (plugin != null)
+      {
+        foreach (var pair in created)
+        {
+          var command = pair.Key;
+          if (!m_commands.ContainsKey(command.EnglishName) && !m_legacy.ContainsKey(command.EnglishName))
+            m_commands.Add(command.EnglishName, command);
+          else
+            log.WriteLine("Command {0} ({1}) is registered already.", command.EnglishName, pair.Value.FullName);
+        }
+      }
+      else foreach (var type in types.Where(t => IsCreatable(t, typeof(Rhino.Commands.Command))))
       {
         try
         {

@@ -24,6 +24,7 @@ namespace Host
       var folder = Path.GetDirectoryName(typeof(Program).Assembly.Location);
       var registry = new CommandRegistry();
       registry.LoadFolder(folder, Console.Out);
+      registry.LoadAssembly(typeof(Program).Assembly, TextWriter.Null);
 
       foreach (var arg in args) s_lines.Add(arg);
       var reader = new System.Threading.Thread(() =>

@@ -54,6 +54,16 @@ internal static class UnsafeNativeMethods
   internal static extern bool DeleteObject(IntPtr hObject);
   #endregion
 
+  #region commands plug-in hooks (kept for the host to call)
+  internal static Delegate BlockPropertiesHook, DropFileOnRhinoHook, GetBlockAttributeValuesHook, SetBlockAttributeValuesHook, GetTextFieldHook, IsAnnotationStylePageHook;
+  /// <summary>Keeps the commands plug-in's callbacks: block properties window, file drop, block attribute values, text field picker, annotation style page check.</summary>
+  internal static void CRhCmnCommandsCallbacks_SetHooks(Delegate blockProperties, Delegate dropFileOnRhino, Delegate getBlockAttributeValues, Delegate setBlockAttributeValues, Delegate getTextField, Delegate isAnnotationStylePage)
+  {
+    BlockPropertiesHook = blockProperties; DropFileOnRhinoHook = dropFileOnRhino; GetBlockAttributeValuesHook = getBlockAttributeValues;
+    SetBlockAttributeValuesHook = setBlockAttributeValues; GetTextFieldHook = getTextField; IsAnnotationStylePageHook = isAnnotationStylePage;
+  }
+  #endregion
+
   #region layer utilities (the document's layers)
   /// <summary>Fills the array with the indices of the layers of the selected objects; returns their count.</summary>
   internal static int CRhinoLayerUtilities_ExpandSelectObjectlayers(uint docSerialNumber, IntPtr pLayerIndices)

@@ -64,12 +64,14 @@ namespace Tests
     [Fact]
     public void RemoteVoidRaisesLeaseRemotelyVoided()
     {
+      // Managers of earlier tests may still be connected: wait for this one's connection.
+      var connected = _fixture.Server.ConnectedClients;
       using (var manager = new CloudZooManager(StoreWithLease(TimeSpan.FromMinutes(1), DateTime.UtcNow.AddHours(1)), CloudZooVersion.v1, false, false, new[] { Product }, null, false))
       {
         var voided = new TaskCompletionSource<OnLeaseRemotelyVoidedArgs>();
         manager.OnLeaseRemotelyVoided += (s, e) => voided.TrySetResult(e);
         var deadline = DateTime.UtcNow.AddSeconds(40);
-        while (_fixture.Server.ConnectedClients == 0 && DateTime.UtcNow < deadline) Thread.Sleep(100);
+        while (_fixture.Server.ConnectedClients <= connected && DateTime.UtcNow < deadline) Thread.Sleep(100);
         _fixture.Server.VoidLeases(autoRenegotiate: true);
         var args = WaitFor(voided);
         Assert.Equal(Product, args.LeaseToken.ProductId);

@@ -27,6 +27,7 @@ namespace Tests
         m_saved_in = Console.In;
         Console.SetOut(Output);
         Console.SetIn(new StringReader(string.Empty));
+        EtoPlatform.Start();
         if (s_registry == null)
         {
           s_registry = new Host.CommandRegistry();

@@ -1,8 +1,15 @@
 using System;
+using System.Collections.Generic;
 using System.Linq;
+using System.Threading;
+using System.Threading.Tasks;
+using Eto.Forms;
+using Eto.Headless;
 using Rhino.PlugIns;
 using ValidationClient;
+using ValidationClient.UI;
 using ValidationClient.UI.Models;
+using ValidationClient.UI.Views;
 using Xunit;
 
 namespace Tests
@@ -12,31 +19,127 @@ namespace Tests
   {
     readonly LicensingServerFixture _fixture;
 
-    public ValidationClientTests(LicensingServerFixture fixture) { _fixture = fixture; }
+    public ValidationClientTests(LicensingServerFixture fixture)
+    {
+      _fixture = fixture;
+      EtoPlatform.Start();
+    }
+
+    // A product whose licences float (licence discovery); it gives no key check of its own.
+    static LicenseUiModel FloatingLicenseModel() =>
+      new LicenseUiModel(new ZooClientParameters { ProductTitle = "Rhino", Capabilities = LicenseCapabilities.FloatingLicenseAssignment });
+
+    // Opens the wizard through Dialogs.ShowClientLicenseForm on a worker thread and runs drive on
+    // its window once it shows; answers what ShowClientLicenseForm answered and the message boxes shown.
+    static (bool result, List<string> messages) RunWizard(LicenseUiModel model, Action<ValidationWizardForm> drive)
+    {
+      var messages = new List<string>();
+      EventHandler<ShowingEventArgs> showing = (s, e) =>
+      {
+        if (e.Widget == null) { lock (messages) messages.Add(e.Text); }
+        else if (e.Widget is ValidationWizardForm form && model.Controller?.Current?.UiModel == model) drive(form);
+      };
+      HeadlessPlatform.Showing += showing;
+      try
+      {
+        var result = Task.Run(() => Dialogs.ShowClientLicenseForm(model)).GetAwaiter().GetResult();
+        return (result, messages);
+      }
+      finally
+      {
+        HeadlessPlatform.Showing -= showing;
+      }
+    }
+
+    static void WaitForStep(LicenseUiModel model, string step)
+    {
+      var deadline = DateTime.UtcNow.AddSeconds(60);
+      while (model.Controller.Current?.GetType().Name != step && DateTime.UtcNow < deadline) Thread.Sleep(50);
+      Assert.Equal(step, model.Controller.Current?.GetType().Name);
+    }
+
+    // The first step: the email, the agreement, Next.
+    static void BeginDiscovery(ValidationWizardForm form, string email)
+    {
+      form.Children.OfType<TextBox>().Single().Text = email;
+      form.Children.OfType<CheckBox>().Single().Checked = true;
+      form.NextButton.PerformClick();
+    }
 
     [Fact]
-    public void DiscoveryIsRefusedByTheServer()
+    public void WizardWalksToTheServersRefusal()
     {
-      var model = new LicenseUiModel(new ZooClientParameters());
-      model.Registration.EmailAddress = model.Registration.ConfirmEmailAddress = "user@localhost";
-      var user = LicenseDiscovery.GetUserParameters(model, out var failure);
-      Assert.NotNull(user);
-      Assert.Equal(NetworkFault.None, failure.Fault);
-      var status = LicenseDiscovery.CreateLicenseDiscovery(user, false, out failure);
-      Assert.NotNull(status);
-      Assert.False(status.Success);
+      var model = FloatingLicenseModel();
+      var shown = RunWizard(model, form =>
+      {
+        Assert.Equal("BeginLicenseDiscovery", model.Controller.Current.GetType().Name);
+        BeginDiscovery(form, "user@localhost");
+        WaitForStep(model, "DiscoveryError");
+      });
+      Assert.False(shown.result);
+      Assert.Equal(LicenseUiModelResult.Undefined, model.Result);
+      Assert.Contains(_fixture.Server.Requests, r => r.StartsWith("GET /public/user/user@localhost"));
       Assert.Contains(_fixture.Server.Requests, r => r.StartsWith("GET /license/discover?Email=user%40localhost"));
-      Assert.False(ApiConnection.ReturnValidation("KEY", "CODE"));
-      Assert.Contains("POST /license/invalidate", _fixture.Server.Requests);
+      Assert.False(model.LicenseDiscoveryStatus.Success);
+    }
+
+    [Fact]
+    public void ExpiredEvaluationKeyTakesTheExpiryPath()
+    {
+      var model = FloatingLicenseModel();
+      _fixture.Server.ExpiredEvaluationKey = "EXPIRED-EVALUATION";
+      try
+      {
+        var shown = RunWizard(model, form =>
+        {
+          BeginDiscovery(form, "user@localhost");
+          WaitForStep(model, "DiscoveryLicenseExpired");
+          form.Children.OfType<Button>().Single(b => b.Text == "Run Without Saving").PerformClick();
+        });
+        Assert.False(shown.result);
+      }
+      finally
+      {
+        _fixture.Server.ExpiredEvaluationKey = null;
+      }
+      // The expired key fails the product's check: viewer mode only, no licence result.
+      Assert.Equal(LicenseUiModelResult.Undefined, model.Result);
+      Assert.True(model.ViewerModeOnly);
+      Assert.Equal("EXPIRED-EVALUATION", model.License.Data.ProductLicense);
+      Assert.Equal(LicenseBuildType.Evaluation, model.License.Header.BuildType);
     }
 
     [Fact]
     public void EmptyOrMalformedKeyIsRejected()
     {
-      var parameters = new ZooClientParameters();
-      Assert.Equal(ValidateResult.None, parameters.VerifyLicenseKey("  ", null, DateTime.MinValue, false, out _));
-      Assert.Equal(ValidateResult.Invalid, parameters.VerifyLicenseKey("not a key", null, DateTime.MinValue, false, out var data));
-      Assert.Null(data);
+      var model = FloatingLicenseModel();
+      // An earlier discovery found an unassigned licence without its key: the wizard opens at key entry.
+      model.LicenseDiscoveryStatus = new LicenseDiscoveryStatus
+      {
+        Status = "success",
+        Data = new LicenseDiscoveryData { UnassignedLicenseFound = true, UnassignedLicenseDetails = new List<Dictionary<string, string>>() },
+      };
+      var requests = _fixture.Server.Requests.Count;
+      var shown = RunWizard(model, form =>
+      {
+        var key = form.Children.OfType<MaskedTextBox>().Single();
+        foreach (var text in new[] { "", "not a key" })
+        {
+          key.Text = text;
+          form.NextButton.PerformClick();
+          Assert.Equal("DiscoveryEnterLicenseKey", model.Controller.Current.GetType().Name);
+        }
+      });
+      Assert.False(shown.result);
+      Assert.Equal(2, shown.messages.Count(m => m == "License is not valid."));
+      Assert.Equal(requests, _fixture.Server.Requests.Count);
+    }
+
+    [Fact]
+    public void ReturnValidationIsRefusedByTheServer()
+    {
+      Assert.False(ApiConnection.ReturnValidation("KEY", "CODE"));
+      Assert.Contains("POST /license/invalidate", _fixture.Server.Requests);
     }
   }
 }

@@ -1,17 +1,23 @@
 namespace Commands.Commands
 {
   /// <summary>
-  /// What the mesh face and edge tools do with the faces they find: outline them (Border), take
-  /// them out of the mesh (Extract), copy them (CopyFaces), move them out of the mesh (MoveFaces),
-  /// collapse them (Collapse) or select them (SelectFaces).
+  /// What the mesh face and edge tools do with what they find. The same enum as in
+  /// RhinoAppCommands.cs, which waits for the plug-in class; this file goes when that one is built.
   /// </summary>
   public enum CommandMode
   {
-    Extract = 0,
-    CopyFaces = 1,
-    Border = 2,
-    Collapse = 3,
-    SelectFaces = 4,
-    MoveFaces = 5
+    Extract,
+
+    Collapse,
+
+    SelectFaces,
+
+    SelectEdges,
+
+    Border,
+
+    CopyFaces,
+
+    CopyEdges
   }
 }

@@ -466,7 +466,8 @@ namespace Commands.Commands
                     }
 
                     var get_rc = go.Get();
-                    rc = go.CommandResult();
+                    // Enter ends the loop with the settings as they are.
+                    rc = GetResult.Nothing == get_rc ? Result.Success : go.CommandResult();
 
                     // if it was not successful, we're done
                     if (rc != Result.Success)

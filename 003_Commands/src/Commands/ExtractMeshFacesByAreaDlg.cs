@@ -345,7 +345,8 @@ namespace Commands.Commands
         }
 
         Rhino.Input.GetResult gr = go.Get();
-        rc = go.CommandResult();
+        // Enter ends the loop with the limits as they are.
+        rc = Rhino.Input.GetResult.Nothing == gr ? Result.Success : go.CommandResult();
 
         if ( Result.Success == rc )
         {

@@ -234,7 +234,8 @@ namespace Commands.Commands
         }
 
         GetResult get_rc = go.Get();
-        result = go.CommandResult();
+        // Enter ends the loop with the ratio as it is.
+        result = get_rc == GetResult.Nothing ? Rhino.Commands.Result.Success : go.CommandResult();
         if (result != Rhino.Commands.Result.Success)
           break;
 

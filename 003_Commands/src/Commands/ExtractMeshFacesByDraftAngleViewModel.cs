@@ -150,7 +150,8 @@ namespace Commands.Commands
         }
 
         var get_rc = go.Get();
-        result = go.CommandResult();
+        // Enter ends the loop with the angles as they are.
+        result = get_rc == GetResult.Nothing ? Result.Success : go.CommandResult();
         if (result != Result.Success)
           break;
         if (get_rc != GetResult.Option || go.Option() == null)

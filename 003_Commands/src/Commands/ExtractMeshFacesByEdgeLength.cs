@@ -322,9 +322,9 @@ namespace Commands.Commands
         }
 
         var drc = gm.Get();
-        rc = gm.CommandResult();
-        // A non-Nothing command result, such as a cancel, ends the loop through the while
-        // condition.
+        // An option or a number keeps the loop going (Nothing); Enter ends it with Success and any
+        // other result, such as a cancel, with that result, through the while condition.
+        rc = drc == GetResult.Option || drc == GetResult.Number ? Result.Nothing : drc == GetResult.Nothing ? Result.Success : gm.CommandResult();
         if (Result.Nothing != rc)
           continue;
 
@@ -359,7 +359,6 @@ namespace Commands.Commands
         }
         else if( drc == GetResult.Cancel || drc == GetResult.Nothing )
         {
-          // Enter (Nothing) or Cancel leaves the loop with rc still Nothing.
           break;
         }
       }

@@ -3,6 +3,7 @@ using Rhino.Commands;
 using Rhino.DocObjects;
 using Rhino.Geometry;
 using Rhino.Input.Custom;
+using Rhino.UI;
 
 //C# .NET SDK example showing how to create a simple command that gets
 //a cylinder from the user and adds it to the document.

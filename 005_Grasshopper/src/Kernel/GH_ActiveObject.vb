@@ -99,12 +99,12 @@ Namespace Grasshopper.Kernel
             Me.Phase = GH_SolutionPhase.Computed
         End Sub
         ''' <summary>This method is invoked when data is pasted into a document.
-        ''' The data is stored in an GH_UUID_Lut object as pairs of UUIDs.  These
+        ''' The data is stored in a GH_GuidTable object as pairs of UUIDs.  These
         ''' pairs represent old and new UUIDs.  Your task is to go through your
         ''' "past tense" data and convert old UUIDs to new ones based on this table.
         ''' This method is invoked just before CollectData() and ComputeData().</summary>
         ''' <param name="iList"></param>
-        Public Overridable Sub RegisterRemoteUUIDs(ByVal iList As GH_UUID_Lut) Implements IGH_ActiveObject.RegisterRemoteUUIDs
+        Public Overridable Sub RegisterRemoteIDs(ByVal id_list As GH_GuidTable) Implements IGH_ActiveObject.RegisterRemoteIDs
             ' do nothing in base implementation.
         End Sub
 #End Region 'Solution Management
@@ -140,6 +140,21 @@ Namespace Grasshopper.Kernel
             End Select
         End Sub
         ''' <summary>Provides read only access to the complete set of runtime messages.</summary>
+        ''' <summary>The messages of the given level raised during the last solution.</summary>
+        Public Function RuntimeMessages(ByVal level As GH_RuntimeMessageLevel) As IList(Of String) Implements IGH_ActiveObject.RuntimeMessages
+            Select Case level
+                Case GH_RuntimeMessageLevel.Error
+                    Return m_RuntimeErrors.AsReadOnly()
+                Case GH_RuntimeMessageLevel.Warning
+                    Return m_RuntimeWarnings.AsReadOnly()
+                Case Else
+                    Return New List(Of String)().AsReadOnly()
+            End Select
+        End Function
+        ''' <summary>Whether this object works with the given version of the program; the base says it does.</summary>
+        Public Overridable Function SDKCompliancy(ByVal exeVersion As Integer, ByVal exeServiceRelease As Integer) As Boolean Implements IGH_ActiveObject.SDKCompliancy
+            Return True
+        End Function
         Public Overridable ReadOnly Property RuntimeErrors() As System.Collections.Generic.List(Of String)
             Get
                 ' Returns the stored list itself, so callers see later additions and clears.
@@ -192,7 +207,7 @@ Namespace Grasshopper.Kernel
 
         ''' <summary>Creates a new menu for this "active" object.</summary>
         ''' <param name="iMenu"></param>
-        Public Overrides Function AppendToInstanceMenu(ByVal iMenu As System.Windows.Forms.ToolStripDropDown) As Boolean
+        Public Overrides Function AppendMenuItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown) As Boolean
             Dim bUseIcon As Boolean = Me.IconCapableUI
             ' Objects that are not top-level never get the icon header, even when IconCapableUI is
             ' True.
@@ -321,7 +336,7 @@ Namespace Grasshopper.Kernel
                 Me.m_Preview = Value
             End Set
         End Property
-        Public Overridable Sub BakePreview(ByVal iConduit As Grasshopper.Display.GH_Conduit) Implements IGH_ActiveObject.BakePreview
+        Public Overridable Sub BakePreview(ByVal iConduit As Grasshopper.Display.GH_Conduit)
             ' do nothing in base implementation.
         End Sub
 #End Region 'Preview Item Implementation
@@ -331,25 +346,19 @@ Namespace Grasshopper.Kernel
         ''' for attributes since they are optional.</summary>
         ''' <param name="iDoc"></param>
         ''' <param name="obj_att"></param>
-        Public Overridable Sub BakeGeometry(ByVal iDoc As MRhinoDoc, Optional ByVal obj_att As IRhinoObjectAttributes = Nothing) Implements IGH_ActiveObject.BakeGeometry
+        Public Overridable Sub BakeGeometry(ByVal doc As Rhino.RhinoDoc, ByVal obj_ids As List(Of Guid))
+            BakeGeometry(doc, Nothing, obj_ids)
+        End Sub
+        ''' <summary>Bakes with the given attributes, or with the document defaults when att is Nothing.
+        ''' Ids of baked objects are added to obj_ids. The base implementation bakes nothing.</summary>
+        Public Overridable Sub BakeGeometry(ByVal doc As Rhino.RhinoDoc, ByVal att As Rhino.DocObjects.ObjectAttributes, ByVal obj_ids As List(Of Guid))
             ' do nothing in base implementation.
         End Sub
         ''' <summary>This is really a convenience function.  It essentially sets up a new instance 
         ''' of default values for rhino objects for facilitating baking of objects.</summary>
-        Public Shared Function BakeGeometryDefaultAttributes() As MRhinoObjectAttributes
-            Dim attr As New MRhinoObjectAttributes
-            attr.Default()
+        Public Shared Function BakeGeometryDefaultAttributes() As Rhino.DocObjects.ObjectAttributes
             ' Requires an active document; new objects go on its current layer.
-            attr.m_layer_index = RhUtil.RhinoApp.ActiveDoc.m_layer_table.CurrentLayerIndex
-            ' Wire density follows the application's isoparm setting: the new-object isoparm count
-            ' when surface isoparms are shown, otherwise -1.
-            If RhUtil.RhinoApp.AppSettings.GeneralSettings.m_show_surface_isoparms Then
-                attr.m_wire_density = RhUtil.RhinoApp.AppSettings.GeneralSettings.m_new_object_isoparm_count
-            Else
-                ' Used when surface isoparms are not shown in the general settings.
-                attr.m_wire_density = -1
-            End If
-            Return attr
+            Return Instances.ActiveRhinoDoc.CreateDefaultAttributes()
         End Function
 #End Region 'Geometry Baking
 #Region "IO implementation"

@@ -9,7 +9,6 @@ Namespace Grasshopper.Kernel
   ''' </summary>
   Partial Public MustInherit Class GH_Attributes
     Implements IGH_Attributes
-    Implements IGH_ObjectResponder
 
 #Region "members"
     ''' <summary>
@@ -271,7 +270,7 @@ Namespace Grasshopper.Kernel
     ''' Only marks the layout as stale; the recompute waits for the next Layout call.
     ''' ExpireLayout_Internal lets derived types drop cached shapes at the same moment.
     ''' </summary>
-    Public Sub ExpireLayout()
+    Public Sub ExpireLayout() Implements IGH_Attributes.ExpireLayout
       m_layout_expired = True
       ExpireLayout_Internal()
     End Sub
@@ -628,25 +627,60 @@ Namespace Grasshopper.Kernel
     ''' All responders ignore by default, so the canvas passes events on; derived types override
     ''' only the ones they handle.
     ''' </summary>
-    Public Overridable Function RespondToKeyDown(ByVal sender As GH_Canvas, ByVal e As Windows.Forms.KeyEventArgs) As GH_ObjectResponse Implements IGH_ObjectResponder.RespondToKeyDown
+    Public Overridable Function RespondToKeyDown(ByVal sender As GH_Canvas, ByVal e As Windows.Forms.KeyEventArgs) As GH_ObjectResponse Implements IGH_ResponsiveObject.RespondToKeyDown
       Return GH_ObjectResponse.Ignore
     End Function
-    Public Overridable Function RespondToKeyUp(ByVal sender As GH_Canvas, ByVal e As Windows.Forms.KeyEventArgs) As GH_ObjectResponse Implements IGH_ObjectResponder.RespondToKeyUp
+    Public Overridable Function RespondToKeyUp(ByVal sender As GH_Canvas, ByVal e As Windows.Forms.KeyEventArgs) As GH_ObjectResponse Implements IGH_ResponsiveObject.RespondToKeyUp
       Return GH_ObjectResponse.Ignore
     End Function
-    Public Overridable Function RespondToMouseDown(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse Implements IGH_ObjectResponder.RespondToMouseDown
+    Public Overridable Function RespondToMouseDown(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse Implements IGH_ResponsiveObject.RespondToMouseDown
       Return GH_ObjectResponse.Ignore
     End Function
-    Public Overridable Function RespondToMouseMove(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse Implements IGH_ObjectResponder.RespondToMouseMove
+    Public Overridable Function RespondToMouseMove(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse Implements IGH_ResponsiveObject.RespondToMouseMove
       Return GH_ObjectResponse.Ignore
     End Function
-    Public Overridable Function RespondToMouseUp(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse Implements IGH_ObjectResponder.RespondToMouseUp
+    Public Overridable Function RespondToMouseUp(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse Implements IGH_ResponsiveObject.RespondToMouseUp
       Return GH_ObjectResponse.Ignore
     End Function
-    Public Overridable Function RespondToMouseDoubleClick(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse Implements IGH_ObjectResponder.RespondToMouseDoubleClick
+    Public Overridable Function RespondToMouseDoubleClick(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse Implements IGH_ResponsiveObject.RespondToMouseDoubleClick
       Return GH_ObjectResponse.Ignore
     End Function
 #End Region
 
+
+#Region "current interface members"
+    ''' <summary>
+    ''' The document object these attributes belong to.
+    ''' </summary>
+    Public MustOverride ReadOnly Property Owner() As IGH_DocumentObject
+
+    Private Function IsPickRegion(ByVal point As PointF) As Boolean Implements IGH_Attributes.IsPickRegion
+      Return IsPickPoint(point)
+    End Function
+    Private Function IsPickRegion(ByVal box As RectangleF, ByVal method As GH_PickBox) As Boolean Implements IGH_Attributes.IsPickRegion
+      Return IsPickPoint(box, method)
+    End Function
+    Private Function IsMenuRegion(ByVal point As PointF) As Boolean Implements IGH_Attributes.IsMenuRegion
+      Return IsMenuPoint(point)
+    End Function
+    Private Function IsTooltipRegion(ByVal point As PointF) As Boolean Implements IGH_TooltipAwareObject.IsTooltipRegion
+      Return IsTtipPoint(point)
+    End Function
+    Private Sub SetupTooltip(ByVal point As PointF, ByVal e As GH_TooltipDisplayEventArgs) Implements IGH_TooltipAwareObject.SetupTooltip
+      e.Title = PathName
+      e.Text = Owner.Description
+      e.Description = Owner.InstanceDescription
+      e.Icon = Owner.Icon_24x24
+    End Sub
+    Private Sub PerformLayout() Implements IGH_Attributes.PerformLayout
+      Layout()
+    End Sub
+    Private Sub RenderToCanvas(ByVal canvas As GH_Canvas, ByVal channel As GH_CanvasChannel) Implements IGH_Attributes.RenderToCanvas
+      Render(canvas, channel)
+    End Sub
+    Public Overridable Function InvalidateCanvas(ByVal canvas As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As Boolean Implements IGH_Attributes.InvalidateCanvas
+      Return False
+    End Function
+#End Region
   End Class
 End Namespace

@@ -46,7 +46,7 @@ Namespace Grasshopper.Kernel
         ''' and OnParametersChanged runs once both lists are filled.
         ''' </summary>
         Protected Overridable Sub PostConstructor()
-            CreateStandAloneAttributes()
+            CreateAttributes()
 
             RegisterInputParams(New GH_InputParamManager(Me))
             RegisterOutputParams(New GH_OutputParamManager(Me))
@@ -62,14 +62,13 @@ Namespace Grasshopper.Kernel
             End Get
         End Property
 
-        Public Overrides Function CreateStandAloneAttributes() As Boolean
+        Public Overrides Sub CreateAttributes()
             ' The assert only reports existing attributes; they are still replaced.
             If Attributes IsNot Nothing Then
                 ASSERT(New Guid("{EA6CD117-C685-4eee-BE27-8C3088B91C3D}"), "Attributes already exist")
             End If
             m_Attributes = New GH_ComponentAttributes(Me)
-            Return True
-        End Function
+        End Sub
 
         Public ReadOnly Property Params() As GH_ComponentParamServer
             Get
@@ -107,7 +106,7 @@ Namespace Grasshopper.Kernel
             End Get
         End Property
 
-        Public NotOverridable Overrides ReadOnly Property IsDataProvider() As Boolean
+        Public ReadOnly Property IsDataProvider() As Boolean
             Get
                 Return False
             End Get
@@ -126,7 +125,7 @@ Namespace Grasshopper.Kernel
 #End Region
 
 #Region "Preview"
-        Public Overrides ReadOnly Property IsPreviewCapable() As Boolean
+        Public Overrides ReadOnly Property IsPreviewCapable() As Boolean Implements IGH_PreviewObject.IsPreviewCapable
             Get
                 ' Any input or output able to preview makes the component preview-capable.
                 For Each iParam As IGH_Param In Params.Input
@@ -140,7 +139,7 @@ Namespace Grasshopper.Kernel
         End Property
 
         ''' <summary>Method for comparing incoming datasets</summary>
-        Public Property DataComparison() As GH_DataComparison Implements IGH_Component.DataComparison
+        Public Property DataComparison() As GH_DataComparison
             Get
                 Return m_DataComparison
             End Get
@@ -149,9 +148,9 @@ Namespace Grasshopper.Kernel
             End Set
         End Property
 
-        Public Overrides Sub RegisterRemoteUUIDs(ByVal iList As GH_UUID_Lut)
+        Public Overrides Sub RegisterRemoteIDs(ByVal iList As GH_GuidTable)
             For Each iParam As IGH_Param In Params.Input
-                iParam.RegisterRemoteUUIDs(iList)
+                iParam.RegisterRemoteIDs(iList)
             Next
         End Sub 'RegisterRemoteUUIDs
 
@@ -171,13 +170,64 @@ Namespace Grasshopper.Kernel
 
 #End Region
 
+#Region "Preview and baking (IGH_PreviewObject, IGH_BakeAwareObject)"
+        Public Property MasterParameterIndex() As Integer = -1 Implements IGH_Component.MasterParameterIndex
+
+        Public ReadOnly Property IsValidMasterParameterIndex() As Boolean Implements IGH_Component.IsValidMasterParameterIndex
+            Get
+                Return MasterParameterIndex >= 0 AndAlso MasterParameterIndex < Params.Input.Count
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' A hidden component draws none of its geometry in the viewports.
+        ''' </summary>
+        Public Property Hidden() As Boolean Implements IGH_PreviewObject.Hidden
+            Get
+                Return Not PreviewGeometry
+            End Get
+            Set(ByVal value As Boolean)
+                PreviewGeometry = Not value
+            End Set
+        End Property
+
+        Public Overridable ReadOnly Property ClippingBox() As Rhino.Geometry.BoundingBox Implements IGH_PreviewObject.ClippingBox
+            Get
+                Dim box As Rhino.Geometry.BoundingBox = Rhino.Geometry.BoundingBox.Empty
+                For Each iParam As IGH_Param In Params.Output
+                    Dim preview As IGH_PreviewObject = TryCast(iParam, IGH_PreviewObject)
+                    If preview IsNot Nothing AndAlso Not preview.Hidden Then box.Union(preview.ClippingBox)
+                Next
+                Return box
+            End Get
+        End Property
+
+        Public Overridable Sub DrawViewportWires(ByVal args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportWires
+            For Each iParam As IGH_Param In Params.Output
+                Dim preview As IGH_PreviewObject = TryCast(iParam, IGH_PreviewObject)
+                If preview IsNot Nothing AndAlso Not preview.Hidden Then preview.DrawViewportWires(args)
+            Next
+        End Sub
+
+        Public Overridable Sub DrawViewportMeshes(ByVal args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportMeshes
+            For Each iParam As IGH_Param In Params.Output
+                Dim preview As IGH_PreviewObject = TryCast(iParam, IGH_PreviewObject)
+                If preview IsNot Nothing AndAlso Not preview.Hidden Then preview.DrawViewportMeshes(args)
+            Next
+        End Sub
+
+        Public Overrides Sub BakeGeometry(ByVal doc As Rhino.RhinoDoc, ByVal obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
+            BakeGeometry(doc, Nothing, obj_ids)
+        End Sub
+#End Region
+
 #Region "Geometry Baking"
-        Public Overrides Sub BakeGeometry(ByVal iDoc As MRhinoDoc, Optional ByVal obj_att As IRhinoObjectAttributes = Nothing)
+        Public Overrides Sub BakeGeometry(ByVal iDoc As Rhino.RhinoDoc, ByVal obj_att As Rhino.DocObjects.ObjectAttributes, ByVal obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
             ' Only output params are baked; inputs are never written to the document. A missing
             ' attribute set falls back to the default bake attributes.
             If obj_att Is Nothing Then obj_att = GH_ActiveObject.BakeGeometryDefaultAttributes()
             For Each iParam As IGH_Param In Params.Output
-                If iParam.PreviewGeometry Then CType(iParam, IGH_ActiveObject).BakeGeometry(iDoc, obj_att)
+                If iParam.PreviewGeometry AndAlso TypeOf iParam Is IGH_BakeAwareObject Then CType(iParam, IGH_BakeAwareObject).BakeGeometry(iDoc, obj_att, obj_ids)
             Next
         End Sub
 #End Region
@@ -364,7 +414,7 @@ Namespace Grasshopper.Kernel
 #End Region
 
 #Region "Baking"
-        Public Overrides ReadOnly Property IsBakeCapable() As Boolean
+        Public Overrides ReadOnly Property IsBakeCapable() As Boolean Implements IGH_BakeAwareObject.IsBakeCapable
             Get
                 ' Only outputs that are GH_ActiveObject can make the component bakeable.
                 For Each iParam As IGH_Param In Params.Output
@@ -753,21 +803,21 @@ Namespace Grasshopper.Kernel
             Public Sub Register_PointParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, Optional ByVal bIsList As Boolean = False)
                 ' The typed local selects the array overload; a bare Nothing would match both
                 ' default-taking overloads. A Nothing array adds no persistent data.
-                Dim defV As On3dPoint() = Nothing
+                Dim defV As Rhino.Geometry.Point3d() = Nothing
                 Register_PointParam(sName, sNickName, sDescription, defV, bIsList)
             End Sub
-            Public Sub Register_PointParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As On3dPoint, Optional ByVal bIsList As Boolean = False)
+            Public Sub Register_PointParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As Rhino.Geometry.Point3d?, Optional ByVal bIsList As Boolean = False)
                 ' A single default becomes a one-element array, so it is added as one persistent
                 ' value.
-                Register_PointParam(sName, sNickName, sDescription, New On3dPoint() {[Default]}, bIsList)
+                Register_PointParam(sName, sNickName, sDescription, New Rhino.Geometry.Point3d() {[Default]}, bIsList)
             End Sub
-            Public Sub Register_PointParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default]() As On3dPoint, Optional ByVal bIsList As Boolean = False)
+            Public Sub Register_PointParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default]() As Rhino.Geometry.Point3d, Optional ByVal bIsList As Boolean = False)
                 Dim iParam As New Param_Point()
                 FixUpParam(iParam, sName, sNickName, sDescription)
                 If bIsList Then iParam.Access = GH_ParamAccess.list
                 If [Default] IsNot Nothing Then
                     ' Each point becomes a separate persistent value, in array order.
-                    For Each onPoint As On3dPoint In [Default]
+                    For Each onPoint As Rhino.Geometry.Point3d In [Default]
                         iParam.AddPersistentData(onPoint)
                     Next
                 End If
@@ -777,10 +827,10 @@ Namespace Grasshopper.Kernel
                 ' The typed local selects the default-taking overload, and a Nothing default adds
                 ' no persistent data. The plane, box, line, circle and arc helpers follow the same
                 ' pattern.
-                Dim defV As On3dVector = Nothing
+                Dim defV As Rhino.Geometry.Vector3d? = Nothing
                 Register_VectorParam(sName, sNickName, sDescription, defV, bIsList)
             End Sub
-            Public Sub Register_VectorParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As On3dVector, Optional ByVal bIsList As Boolean = False)
+            Public Sub Register_VectorParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As Rhino.Geometry.Vector3d?, Optional ByVal bIsList As Boolean = False)
                 Dim iParam As New Param_Vector()
                 FixUpParam(iParam, sName, sNickName, sDescription)
                 If bIsList Then iParam.Access = GH_ParamAccess.list
@@ -788,10 +838,10 @@ Namespace Grasshopper.Kernel
                 RegisterParam(iParam)
             End Sub
             Public Sub Register_PlaneParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, Optional ByVal bIsList As Boolean = False)
-                Dim defV As OnPlane = Nothing
+                Dim defV As Rhino.Geometry.Plane? = Nothing
                 Register_PlaneParam(sName, sNickName, sDescription, defV, bIsList)
             End Sub
-            Public Sub Register_PlaneParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As OnPlane, Optional ByVal bIsList As Boolean = False)
+            Public Sub Register_PlaneParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As Rhino.Geometry.Plane?, Optional ByVal bIsList As Boolean = False)
                 Dim iParam As New Param_Plane()
                 FixUpParam(iParam, sName, sNickName, sDescription)
                 If bIsList Then iParam.Access = GH_ParamAccess.list
@@ -811,10 +861,10 @@ Namespace Grasshopper.Kernel
             End Sub
 
             Public Sub Register_LineParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, Optional ByVal bIsList As Boolean = False)
-                Dim defL As OnLine = Nothing
+                Dim defL As Rhino.Geometry.Line? = Nothing
                 Register_LineParam(sName, sNickName, sDescription, defL, bIsList)
             End Sub
-            Public Sub Register_LineParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As OnLine, Optional ByVal bIsList As Boolean = False)
+            Public Sub Register_LineParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As Rhino.Geometry.Line?, Optional ByVal bIsList As Boolean = False)
                 Dim iParam As New Param_Line()
                 FixUpParam(iParam, sName, sNickName, sDescription)
                 If bIsList Then iParam.Access = GH_ParamAccess.list
@@ -822,10 +872,10 @@ Namespace Grasshopper.Kernel
                 RegisterParam(iParam)
             End Sub
             Public Sub Register_CircleParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, Optional ByVal bIsList As Boolean = False)
-                Dim defP As OnCircle = Nothing
+                Dim defP As Rhino.Geometry.Circle? = Nothing
                 Register_CircleParam(sName, sNickName, sDescription, defP, bIsList)
             End Sub
-            Public Sub Register_CircleParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As OnCircle, Optional ByVal bIsList As Boolean = False)
+            Public Sub Register_CircleParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As Rhino.Geometry.Circle?, Optional ByVal bIsList As Boolean = False)
                 Dim iParam As New Param_Circle()
                 FixUpParam(iParam, sName, sNickName, sDescription)
                 If bIsList Then iParam.Access = GH_ParamAccess.list
@@ -833,10 +883,10 @@ Namespace Grasshopper.Kernel
                 RegisterParam(iParam)
             End Sub
             Public Sub Register_ArcParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, Optional ByVal bIsList As Boolean = False)
-                Dim defP As OnArc = Nothing
+                Dim defP As Rhino.Geometry.Arc? = Nothing
                 Register_ArcParam(sName, sNickName, sDescription, defP, bIsList)
             End Sub
-            Public Sub Register_ArcParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As OnArc, Optional ByVal bIsList As Boolean = False)
+            Public Sub Register_ArcParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As Rhino.Geometry.Arc?, Optional ByVal bIsList As Boolean = False)
                 Dim iParam As New Param_Arc()
                 FixUpParam(iParam, sName, sNickName, sDescription)
                 If bIsList Then iParam.Access = GH_ParamAccess.list
@@ -911,7 +961,7 @@ Namespace Grasshopper.Kernel
                 If bIsList Then iParam.Access = GH_ParamAccess.list
                 RegisterParam(iParam)
             End Sub
-            Public Sub Register_IntervalParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As OnInterval, Optional ByVal bIsList As Boolean = False)
+            Public Sub Register_IntervalParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As Rhino.Geometry.Interval?, Optional ByVal bIsList As Boolean = False)
                 Dim iParam As New Param_Interval()
                 FixUpParam(iParam, sName, sNickName, sDescription)
                 If bIsList Then iParam.Access = GH_ParamAccess.list

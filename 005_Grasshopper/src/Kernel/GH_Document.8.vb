@@ -8,32 +8,6 @@ Namespace Grasshopper.Kernel
   Partial Public NotInheritable Class GH_Document
     Implements GH_IO.GH_ISerializable, IDisposable, IComparable(Of GH_Document), IGH_DebugDescription
 
-    ''' <summary>
-    ''' Gets all custom preview components in this document and in the previewed clusters
-    ''' that should be included in the render.
-    ''' </summary>
-    Friend ReadOnly Iterator Property CustomRenderObjects As IEnumerable(Of GH_CustomPreviewComponent)
-      Get
-        ' Locked or excluded components, and components with an invalid clipping box, contribute
-        ' nothing to the render.
-        For Each component As GH_CustomPreviewComponent In m_previewObjects
-          If component.Locked OrElse Not component.IncludeInRender OrElse Not component.ClippingBox.IsValid Then Continue For
-          Yield component
-        Next
-
-        For Each obj As IGH_DocumentObject In Objects
-          Dim cluster As GH_Cluster = TryCast(obj, GH_Cluster)
-          ' Only clusters that are unlocked, visible and previewing their content are searched.
-          If cluster Is Nothing OrElse cluster.Locked OrElse cluster.Hidden OrElse Not cluster.PreviewContent Then Continue For
-          Dim internalDocument As GH_Document = cluster.m_internalDocument
-          If internalDocument Is Nothing Then Continue For
-          ' The recursion reaches clusters nested at any depth.
-          For Each component As GH_CustomPreviewComponent In internalDocument.CustomRenderObjects
-            Yield component
-          Next
-        Next
-      End Get
-    End Property
 
   End Class
 

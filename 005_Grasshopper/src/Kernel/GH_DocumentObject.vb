@@ -16,37 +16,48 @@ Namespace Grasshopper.Kernel
 
 #Region "members"
         Protected m_Attributes As IGH_Attributes
-        Public ReadOnly Property Attributes() As IGH_Attributes
+        Public Overridable Property Attributes() As IGH_Attributes Implements IGH_DocumentObject.Attributes
             Get
-
+                If m_Attributes Is Nothing Then CreateAttributes()
                 Return m_Attributes
             End Get
+            Set(ByVal value As IGH_Attributes)
+                m_Attributes = value
+            End Set
         End Property
         ''' <summary>
         ''' The new attributes are stored as given, and no change event is raised.
         ''' </summary>
-        Public Sub UpdateAttributes(ByVal new_att As IGH_Attributes) Implements IGH_DocumentObject.UpdateAttributes
-            m_Attributes = new_att
-        End Sub
 
-        Public MustOverride Function CreateStandAloneAttributes() As Boolean Implements IGH_DocumentObject.CreateStandAloneAttributes
+        Public MustOverride Sub CreateAttributes() Implements IGH_DocumentObject.CreateAttributes
 
 #Region "events"
         ''' <summary>
         ''' Occurs when the type of this Object is changed
         ''' </summary>
         ''' <remarks></remarks> 
-        Public Event ObjectChanged As IGH_DocumentObject.ObjectChangedEventHandler
-        Public Sub OnObjectChanged() Implements IGH_DocumentObject.OnObjectChanged
-            Dim ID As New Guid("{4FE7D62F-C69C-4e2f-9FBC-A2C24C013750}")
-            ASSERT(ID, "OnObjectChanged hasn't been implemented yet")
+        Public Event ObjectChanged As IGH_DocumentObject.ObjectChangedEventHandler Implements IGH_DocumentObject.ObjectChanged
+        Public Sub OnObjectChanged(ByVal eventType As GH_ObjectEventType) Implements IGH_DocumentObject.OnObjectChanged
+            OnObjectChanged(New GH_ObjectChangedEventArgs(Me, eventType))
+        End Sub
+        Public Sub OnObjectChanged(ByVal customEvent As String) Implements IGH_DocumentObject.OnObjectChanged
+            OnObjectChanged(New GH_ObjectChangedEventArgs(Me, customEvent))
+        End Sub
+        Public Sub OnObjectChanged(ByVal eventType As GH_ObjectEventType, ByVal tag As Object) Implements IGH_DocumentObject.OnObjectChanged
+            OnObjectChanged(New GH_ObjectChangedEventArgs(Me, eventType, tag))
+        End Sub
+        Public Sub OnObjectChanged(ByVal customEvent As String, ByVal tag As Object) Implements IGH_DocumentObject.OnObjectChanged
+            OnObjectChanged(New GH_ObjectChangedEventArgs(Me, customEvent, tag))
+        End Sub
+        Public Sub OnObjectChanged(ByVal e As GH_ObjectChangedEventArgs) Implements IGH_DocumentObject.OnObjectChanged
+            RaiseEvent ObjectChanged(Me, e)
         End Sub
 
         ''' <summary>
         ''' Occurs when the Attributes of this Object are changed
         ''' </summary>
         ''' <remarks></remarks> 
-        Public Event AttributesChanged As IGH_DocumentObject.AttributesChangedEventHandler
+        Public Event AttributesChanged As IGH_DocumentObject.AttributesChangedEventHandler Implements IGH_DocumentObject.AttributesChanged
         ''' <summary>
         ''' Only a top-level object, or one with no attributes yet, raises the event itself. A
         ''' nested object hands the notice to the owner of its top-level attributes, so listeners
@@ -67,7 +78,7 @@ Namespace Grasshopper.Kernel
         ''' Occurs when this object marks the solution data as out of date
         ''' </summary>
         ''' <remarks></remarks> 
-        Public Event SolutionExpired As IGH_DocumentObject.SolutionExpiredEventHandler
+        Public Event SolutionExpired As IGH_DocumentObject.SolutionExpiredEventHandler Implements IGH_DocumentObject.SolutionExpired
         ''' <summary>
         ''' The same routing as OnAttributesChanged: nested objects forward to their top-level
         ''' owner, and bRecompute is passed on unchanged.
@@ -92,7 +103,7 @@ Namespace Grasshopper.Kernel
         ''' Occurs when this object marks the non-preview displays as out of date
         ''' </summary>
         ''' <remarks></remarks> 
-        Public Event DisplayExpired As IGH_DocumentObject.DisplayExpiredEventHandler
+        Public Event DisplayExpired As IGH_DocumentObject.DisplayExpiredEventHandler Implements IGH_DocumentObject.DisplayExpired
         ''' <summary>
         ''' The same routing as OnAttributesChanged: nested objects forward to their top-level
         ''' owner, and bRedraw is passed on unchanged.
@@ -111,7 +122,7 @@ Namespace Grasshopper.Kernel
         ''' <summary>
         ''' Occurs when this object's preview display Is out of date
         ''' </summary> 
-        Public Event PreviewExpired As IGH_DocumentObject.PreviewExpiredEventHandler
+        Public Event PreviewExpired As IGH_DocumentObject.PreviewExpiredEventHandler Implements IGH_DocumentObject.PreviewExpired
         ''' <summary>
         ''' The same routing as OnAttributesChanged: nested objects forward to their top-level
         ''' owner, and bRedraw is passed on unchanged.
@@ -130,7 +141,7 @@ Namespace Grasshopper.Kernel
             Me.OnPreviewExpired(bRedraw)
         End Sub
 
-        Public Event PingDocument As IGH_DocumentObject.PingDocumentEventHandler
+        Public Event PingDocument As IGH_DocumentObject.PingDocumentEventHandler Implements IGH_DocumentObject.PingDocument
         ''' <summary>
         ''' A handler answers by storing a definition in the event args, and that value is returned.
         ''' Nested objects return whatever their top-level owner's ping returns.
@@ -141,11 +152,11 @@ Namespace Grasshopper.Kernel
             If att Is Nothing Then
                 arg = New GH_PingDocumentEventArgs()
                 RaiseEvent PingDocument(Me, arg)
-                Return arg.Definition
+                Return arg.Document
             ElseIf att.IsTopLevel Then
                 arg = New GH_PingDocumentEventArgs()
                 RaiseEvent PingDocument(Me, arg)
-                Return arg.Definition
+                Return arg.Document
             Else
                 Return att.GetTopLevel.Owner.OnPingDocument()
             End If
@@ -182,8 +193,8 @@ Namespace Grasshopper.Kernel
             Me.New(New GH_InstanceDescription(sName, sAbbreviation, sDescription, sCategory, sSubCategory))
         End Sub
 
-        Public Overridable Function AppendToInstanceMenu(ByVal iMenu As System.Windows.Forms.ToolStripDropDown) As Boolean _
-            Implements IGH_DocumentObject.AppendToInstanceMenu
+        Public Overridable Function AppendMenuItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown) As Boolean _
+            Implements IGH_DocumentObject.AppendMenuItems
 
             Return False
         End Function
@@ -420,13 +431,37 @@ Namespace Grasshopper.Kernel
 #End Region
 
 #Region "IGH_DocumentObject"
-        Public Overridable ReadOnly Property Icon_24x24() As Bitmap
+        ''' <summary>Id of the object type. Objects of one kind share it.</summary>
+        Public MustOverride ReadOnly Property ComponentGuid() As Guid Implements IGH_DocumentObject.ComponentGuid
+
+        ''' <summary>Where and whether the object is shown in the toolbars.</summary>
+        Public Overridable ReadOnly Property Exposure() As GH_Exposure Implements IGH_DocumentObject.Exposure
+            Get
+                Return GH_Exposure.primary
+            End Get
+        End Property
+
+        ''' <summary>Gets whether this object type is kept only for old files.</summary>
+        Public Overridable ReadOnly Property Obsolete() As Boolean Implements IGH_DocumentObject.Obsolete
+            Get
+                Return False
+            End Get
+        End Property
+
+        ''' <summary>The icon of the object type; derived types supply their own.</summary>
+        Protected Overridable ReadOnly Property Icon() As Bitmap
             Get
                 Return Nothing
             End Get
         End Property
 
-        Public Property IconDisplayMode() As GH_IconDisplayMode
+        Public Overridable ReadOnly Property Icon_24x24() As Bitmap Implements IGH_DocumentObject.Icon_24x24
+            Get
+                Return Icon
+            End Get
+        End Property
+
+        Public Property IconDisplayMode() As GH_IconDisplayMode Implements IGH_DocumentObject.IconDisplayMode
             Get
                 ' The default mode is resolved on every read from the shared setting, so changing
                 ' DrawObjectIcons switches every object still on default, while the stored field
@@ -457,25 +492,76 @@ Namespace Grasshopper.Kernel
         End Property
 #End Region
 
-        Public Overridable Function RespondToKeyDown(ByVal sender As GH_Canvas, ByVal e As System.Windows.Forms.KeyEventArgs) As GH_ObjectResponse Implements IGH_DocumentObject.RespondToKeyDown
+        Public Overridable Function RespondToKeyDown(ByVal sender As GH_Canvas, ByVal e As System.Windows.Forms.KeyEventArgs) As GH_ObjectResponse
             Return GH_ObjectResponse.Ignore
         End Function
-        Public Overridable Function RespondToKeyUp(ByVal sender As GH_Canvas, ByVal e As System.Windows.Forms.KeyEventArgs) As GH_ObjectResponse Implements IGH_DocumentObject.RespondToKeyUp
+        Public Overridable Function RespondToKeyUp(ByVal sender As GH_Canvas, ByVal e As System.Windows.Forms.KeyEventArgs) As GH_ObjectResponse
             Return GH_ObjectResponse.Ignore
         End Function
-        Public Overridable Function RespondToMouseDoubleClick(ByVal sender As GH_Canvas, ByVal e As Grasshopper.GUI.GH_CanvasMouseEvent) As GH_ObjectResponse Implements IGH_DocumentObject.RespondToMouseDoubleClick
+        Public Overridable Function RespondToMouseDoubleClick(ByVal sender As GH_Canvas, ByVal e As Grasshopper.GUI.GH_CanvasMouseEvent) As GH_ObjectResponse
             Return GH_ObjectResponse.Ignore
         End Function
-        Public Overridable Function RespondToMouseDown(ByVal sender As GH_Canvas, ByVal e As Grasshopper.GUI.GH_CanvasMouseEvent) As GH_ObjectResponse Implements IGH_DocumentObject.RespondToMouseDown
+        Public Overridable Function RespondToMouseDown(ByVal sender As GH_Canvas, ByVal e As Grasshopper.GUI.GH_CanvasMouseEvent) As GH_ObjectResponse
             Return GH_ObjectResponse.Ignore
         End Function
-        Public Overridable Function RespondToMouseMove(ByVal sender As GH_Canvas, ByVal e As Grasshopper.GUI.GH_CanvasMouseEvent) As GH_ObjectResponse Implements IGH_DocumentObject.RespondToMouseMove
+        Public Overridable Function RespondToMouseMove(ByVal sender As GH_Canvas, ByVal e As Grasshopper.GUI.GH_CanvasMouseEvent) As GH_ObjectResponse
             Return GH_ObjectResponse.Ignore
         End Function
-        Public Overridable Function RespondToMouseUp(ByVal sender As GH_Canvas, ByVal e As Grasshopper.GUI.GH_CanvasMouseEvent) As GH_ObjectResponse Implements IGH_DocumentObject.RespondToMouseUp
+        Public Overridable Function RespondToMouseUp(ByVal sender As GH_Canvas, ByVal e As Grasshopper.GUI.GH_CanvasMouseEvent) As GH_ObjectResponse
             Return GH_ObjectResponse.Ignore
         End Function
 
+#End Region
+
+#Region "document"
+        Public Overridable Sub AddedToDocument(ByVal document As GH_Document) Implements IGH_DocumentObject.AddedToDocument
+        End Sub
+        Public Overridable Sub RemovedFromDocument(ByVal document As GH_Document) Implements IGH_DocumentObject.RemovedFromDocument
+        End Sub
+        Public Overridable Sub MovedBetweenDocuments(ByVal oldDocument As GH_Document, ByVal newDocument As GH_Document) Implements IGH_DocumentObject.MovedBetweenDocuments
+        End Sub
+        Public Overridable Sub DocumentContextChanged(ByVal document As GH_Document, ByVal context As GH_DocumentContext) Implements IGH_DocumentObject.DocumentContextChanged
+        End Sub
+
+        ''' <summary>
+        ''' Cuts this object loose from its document: the events it raises no longer reach anybody.
+        ''' </summary>
+        Public Overridable Sub IsolateObject() Implements IGH_DocumentObject.IsolateObject
+            ObjectChangedEvent = Nothing
+            AttributesChangedEvent = Nothing
+            SolutionExpiredEvent = Nothing
+            DisplayExpiredEvent = Nothing
+            PreviewExpiredEvent = Nothing
+            PingDocumentEvent = Nothing
+        End Sub
+
+        Public Sub TriggerAutoSave() Implements IGH_DocumentObject.TriggerAutoSave
+            TriggerAutoSave(GH_AutoSaveTrigger.object_generic, InstanceGuid)
+        End Sub
+        Public Sub TriggerAutoSave(ByVal trigger As GH_AutoSaveTrigger) Implements IGH_DocumentObject.TriggerAutoSave
+            TriggerAutoSave(trigger, InstanceGuid)
+        End Sub
+        Public Sub TriggerAutoSave(ByVal id As Guid) Implements IGH_DocumentObject.TriggerAutoSave
+            TriggerAutoSave(GH_AutoSaveTrigger.object_generic, id)
+        End Sub
+        Public Sub TriggerAutoSave(ByVal trigger As GH_AutoSaveTrigger, ByVal id As Guid) Implements IGH_DocumentObject.TriggerAutoSave
+            Dim doc As GH_Document = OnPingDocument()
+            If doc IsNot Nothing Then doc.AutoSave(trigger, id)
+        End Sub
+
+        ''' <summary>Records the object's state under undoName in the document's undo server.</summary>
+        Public Function RecordUndoEvent(ByVal undoName As String) As Guid Implements IGH_DocumentObject.RecordUndoEvent
+            Return RecordUndoEvent(undoName, New Undo.Actions.GH_GenericObjectAction(Me))
+        End Function
+        Public Function RecordUndoEvent(ByVal undoName As String, ByVal action As Undo.IGH_UndoAction) As Guid Implements IGH_DocumentObject.RecordUndoEvent
+            Dim doc As GH_Document = OnPingDocument()
+            If doc Is Nothing Then Return Guid.Empty
+            Return doc.UndoUtil.RecordEvent(undoName, action)
+        End Function
+        Public Sub RecordUndoEvent(ByVal record As Undo.GH_UndoRecord) Implements IGH_DocumentObject.RecordUndoEvent
+            Dim doc As GH_Document = OnPingDocument()
+            If doc IsNot Nothing Then doc.UndoServer.PushUndoRecord(record)
+        End Sub
 #End Region
 
 #Region "Serialization"

@@ -137,7 +137,7 @@ Namespace Grasshopper.Kernel
       End If
     End Sub
 
-    Public Overridable Property [Name] As String
+    Public Overridable Property [Name] As String Implements IGH_InstanceDescription.Name
       <System.Diagnostics.DebuggerStepThrough> Get
         Return m_name
       End Get
@@ -146,7 +146,7 @@ Namespace Grasshopper.Kernel
       End Set
     End Property
 
-    Public Overridable Property NickName As String
+    Public Overridable Property NickName As String Implements IGH_InstanceDescription.NickName
       <System.Diagnostics.DebuggerStepThrough> Get
         Return m_nickname
       End Get
@@ -155,7 +155,7 @@ Namespace Grasshopper.Kernel
       End Set
     End Property
 
-    Public Overridable Property Description As String
+    Public Overridable Property Description As String Implements IGH_InstanceDescription.Description
       <System.Diagnostics.DebuggerStepThrough> Get
         Return m_description
       End Get
@@ -168,19 +168,19 @@ Namespace Grasshopper.Kernel
     ''' Reads through the overridable Description property, so an override of Description changes
     ''' this value too.
     ''' </summary>
-    Public Overridable ReadOnly Property InstanceDescription As String
+    Public Overridable ReadOnly Property InstanceDescription As String Implements IGH_InstanceDescription.InstanceDescription
       <System.Diagnostics.DebuggerStepThrough> Get
         Return Description
       End Get
     End Property
 
-    Public Overridable ReadOnly Property Keywords As IEnumerable(Of String)
+    Public Overridable ReadOnly Property Keywords As IEnumerable(Of String) Implements IGH_InstanceDescription.Keywords
       <System.Diagnostics.DebuggerStepThrough> Get
         Return m_keywords
       End Get
     End Property
 
-    Public Overridable Property Category As String
+    Public Overridable Property Category As String Implements IGH_InstanceDescription.Category
       <System.Diagnostics.DebuggerStepThrough> Get
         Return m_category
       End Get
@@ -191,7 +191,7 @@ Namespace Grasshopper.Kernel
       End Set
     End Property
 
-    Public Overridable Property SubCategory As String
+    Public Overridable Property SubCategory As String Implements IGH_InstanceDescription.SubCategory
       <System.Diagnostics.DebuggerStepThrough> Get
         Return m_subcategory
       End Get
@@ -203,7 +203,7 @@ Namespace Grasshopper.Kernel
     ''' <summary>
     ''' True for any non-empty string, including whitespace.
     ''' </summary>
-    Public ReadOnly Property HasCategory As Boolean
+    Public ReadOnly Property HasCategory As Boolean Implements IGH_InstanceDescription.HasCategory
       <System.Diagnostics.DebuggerStepThrough> Get
         If (m_category Is Nothing) Then Return False
         If (m_category.Length = 0) Then Return False
@@ -211,7 +211,7 @@ Namespace Grasshopper.Kernel
       End Get
     End Property
 
-    Public ReadOnly Property HasSubCategory As Boolean
+    Public ReadOnly Property HasSubCategory As Boolean Implements IGH_InstanceDescription.HasSubCategory
       <System.Diagnostics.DebuggerStepThrough> Get
         If (m_subcategory Is Nothing) Then Return False
         If (m_subcategory.Length = 0) Then Return False
@@ -229,7 +229,7 @@ Namespace Grasshopper.Kernel
       m_id = UUID
     End Sub
 
-    Public ReadOnly Property InstanceGuid As Guid
+    Public ReadOnly Property InstanceGuid As Guid Implements IGH_InstanceDescription.InstanceGuid
       <System.Diagnostics.DebuggerStepThrough> Get
         Return m_id
       End Get

@@ -47,12 +47,11 @@ Namespace Grasshopper.Kernel
         Public Sub OnParamEvent(ByVal sCode As String, ByVal sTag As Object) Implements IGH_Param.OnParamEvent
             RaiseEvent ParamEvent(Me, New GH_ParamEventArgs(sCode, sTag))
         End Sub
-        Public Overrides Function CreateStandAloneAttributes() As Boolean
-            ' Existing attributes are kept, and False tells the caller that nothing was created.
-            If Not m_Attributes Is Nothing Then ASSERT_Util.ASSERT(New Guid("{774E65B4-3B0D-4820-B3D8-89B29FB46164}"), "Attributes already exist.") : Return False
+        Public Overrides Sub CreateAttributes()
+            ' Existing attributes are kept.
+            If Not m_Attributes Is Nothing Then ASSERT_Util.ASSERT(New Guid("{774E65B4-3B0D-4820-B3D8-89B29FB46164}"), "Attributes already exist.") : Return
             m_Attributes = New GH_FloatingParamAttributes(Me)
-            Return True
-        End Function
+        End Sub
 #End Region
 #Region "Public Sources-Functionality"
         'Sources
@@ -299,7 +298,7 @@ Namespace Grasshopper.Kernel
             End If
             Return String.Join(ASSERT_Util.lf, lines.ToArray)
         End Function
-        Public NotOverridable Overrides ReadOnly Property IsDataProvider() As Boolean
+        Public ReadOnly Property IsDataProvider() As Boolean
             Get
                 ' Only floating parameters and outputs provide data. Inputs take theirs from
                 ' sources for their owner.
@@ -379,9 +378,9 @@ Namespace Grasshopper.Kernel
 #End Region
 #Region "Public Data-Functionality"
 #Region "Geometric Baking"
-        Public Overrides Sub BakeGeometry(ByVal iDoc As RMA.Rhino.MRhinoDoc, Optional ByVal obj_att As RMA.Rhino.IRhinoObjectAttributes = Nothing)
-            ' Null items and items that are not IGH_BakeAwareData are skipped. bakedId is
-            ' overwritten for each item and not returned.
+        Public Overrides Sub BakeGeometry(ByVal iDoc As Rhino.RhinoDoc, ByVal obj_att As Rhino.DocObjects.ObjectAttributes, ByVal obj_ids As List(Of Guid))
+            ' Null items and items that are not IGH_BakeAwareData are skipped. The id of each
+            ' baked object is added to obj_ids.
             If m_VolatileData Is Nothing Then Exit Sub
             If m_VolatileData.IsEmpty Then Exit Sub
             If obj_att Is Nothing Then obj_att = GH_ActiveObject.BakeGeometryDefaultAttributes()
@@ -391,7 +390,7 @@ Namespace Grasshopper.Kernel
                     If Item Is Nothing Then
                     ElseIf TypeOf Item Is IGH_BakeAwareData Then
                         Dim BakeAwareItem As IGH_BakeAwareData = Item
-                        BakeAwareItem.BakeGeometry(iDoc, obj_att, bakedId, Nothing)
+                        If BakeAwareItem.BakeGeometry(iDoc, obj_att, bakedId) AndAlso obj_ids IsNot Nothing Then obj_ids.Add(bakedId)
                     End If
                 Next
             Next

@@ -3,7 +3,7 @@ namespace Rhino.Runtime.Code.Storage
   /// <summary>
   /// A stored library whose site takes changes.
   /// </summary>
-  public interface IStorageSiteMutableLibrary : IStorageSiteLibraryMutable
+  public interface IStorageSiteMutableLibrary : IStorageSiteLibrary, IStoredLibrary
   {
   }
 }

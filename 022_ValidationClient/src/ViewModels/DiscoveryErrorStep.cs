@@ -50,7 +50,7 @@ namespace ValidationClient.ViewModels
 
       if (UiModel?.LicenseDiscoveryStatus?.Data?.IconId != null)
       {
-        var icon_name = Assets.Rhino.RuntimeResourceId(UiModel.LicenseDiscoveryStatus.Data.IconId);
+        var icon_name = Assets.Rhino.Eto.Icons.RuntimeResourceId(UiModel.LicenseDiscoveryStatus.Data.IconId);
         if (!string.IsNullOrEmpty(icon_name))
         {
           var icon_cand = new ImageView { Image = Assets.Rhino.Eto.Icons.TryGet(icon_name, new Size(64, 64)) };

@@ -158,7 +158,7 @@ namespace ValidationClient.ViewModels
                 // Serialized with default settings; the settings object built above is not passed
                 // in, so null members are still written.
                 var str = JsonConvert.SerializeObject(body);
-                var httpWebRequest = (HttpWebRequest)WebRequest.Create("https://api.licensing.example/license/send-email-to-owner");
+                var httpWebRequest = (HttpWebRequest)WebRequest.Create(TelteRa.Network.Proxy.Route(new Uri("https://api.licensing.example/license/send-email-to-owner")));
                 httpWebRequest.ContentType = "application/json";
                 httpWebRequest.Accept = "application/json";
                 httpWebRequest.Method = "POST";

@@ -118,7 +118,7 @@ namespace ValidationClient.ViewModels
             // The alternative to enter a key is offered only for unassigned licenses.
             if (m_unassigned_found)
             {
-                buttonTable.Rows.Add(new TableRow(new TableCell(new Label {Text = Localization.LocalizeString("or", 607), TextAlignment = TextAlignment.Center}) {ScaleHeight = false}));
+                buttonTable.Rows.Add(new TableRow(new TableCell(new Label {Text = Localization.LocalizeString("or", 607), TextAlignment = TextAlignment.Center})) {ScaleHeight = false});
                 var localizeString2 = Localization.LocalizeString("Enter a license key", 606);
                 var regularButton = new Button
                 {

@@ -1,4 +1,3 @@
-using Rhino.Licensing;
 using Rhino.UI;
 using System;
 using ValidationClient.UI.Models;

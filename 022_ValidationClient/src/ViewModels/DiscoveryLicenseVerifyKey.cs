@@ -1,6 +1,6 @@
 using Eto.Drawing;
 using Eto.Forms;
-using Rhino.Licensing;
+using Icons = Rhino.Resources.Assets.Rhino.Eto.Icons;
 using Rhino.Resources;
 using Rhino.Resources.Assets;
 using Rhino.Runtime;

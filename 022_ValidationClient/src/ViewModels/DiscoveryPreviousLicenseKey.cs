@@ -8,6 +8,7 @@ using ValidationClient.Views;
 using Rhino.Resources;
 using Rhino.UI;
 using Rhino.Resources.Assets;
+using Icons = Rhino.Resources.Assets.Rhino.Eto.Icons;
 
 namespace ValidationClient.ViewModels
 {

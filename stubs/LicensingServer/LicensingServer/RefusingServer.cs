@@ -1,6 +1,7 @@
 // Stand-in for the licensing servers: an HTTP and websocket server on 127.0.0.1 that refuses
 // every request (403 and a refusal body) and grants nothing. Through its websocket it can void
-// the leases of the clients connected to it.
+// the leases of the clients connected to it. A test may have discovery answer that the user's
+// evaluation has expired instead.
 using System;
 using System.Collections.Generic;
 using System.Net;
@@ -41,6 +42,13 @@ namespace LicensingServer
       Url = "http://127.0.0.1:" + port + "/";
     }
 
+    /// <summary>
+    /// Set by a test: licence discovery then answers that the user's evaluation has expired (the
+    /// discovery status 10), naming this expired evaluation key. Nothing is granted either way.
+    /// Null: discovery is refused like every other request.
+    /// </summary>
+    public string ExpiredEvaluationKey { get; set; }
+
     /// <summary>The server's address, for the LICENSING_SERVER_URL setting.</summary>
     public string Url { get; }
 
@@ -67,14 +75,29 @@ namespace LicensingServer
     {
       Log(e.Request.HttpMethod + " " + e.Request.RawUrl);
       var response = e.Response;
-      response.StatusCode = (int)HttpStatusCode.Forbidden;
-      if (e.Request.HttpMethod == "HEAD") { response.Close(); return; }
-      var body = Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(new Dictionary<string, object>
+      var expired_key = ExpiredEvaluationKey;
+      if (expired_key != null && e.Request.HttpMethod == "GET" && e.Request.Url.AbsolutePath == "/license/discover")
+      {
+        Answer(response, HttpStatusCode.OK, new Dictionary<string, object>
+        {
+          ["status"] = "success",
+          ["data"] = new Dictionary<string, object> { ["Status"] = 10, ["ExpiredEvalKey"] = expired_key, ["Message"] = "Your evaluation has expired." },
+        });
+        return;
+      }
+      if (e.Request.HttpMethod == "HEAD") { response.StatusCode = (int)HttpStatusCode.Forbidden; response.Close(); return; }
+      Answer(response, HttpStatusCode.Forbidden, new Dictionary<string, object>
       {
         ["status"] = "refused",
         ["Error"] = RefusalError,
         ["Message"] = RefusalMessage,
-      }));
+      });
+    }
+
+    static void Answer(WebSocketSharp.Net.HttpListenerResponse response, HttpStatusCode status, object answer)
+    {
+      response.StatusCode = (int)status;
+      var body = Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(answer));
       response.ContentType = "application/json";
       response.ContentEncoding = Encoding.UTF8;
       response.ContentLength64 = body.Length;

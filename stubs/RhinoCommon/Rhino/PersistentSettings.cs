@@ -33,7 +33,7 @@ namespace Rhino
 
     T Get<T>(string key, T defaultValue)
     {
-      if (m_values.TryGetValue(key, out var v))
+      if (m_values.TryGetValue(key, out var v) || m_defaults.TryGetValue(key, out v))
       {
         if (v is T t) return t;
         try { return (T)Convert.ChangeType(v, typeof(T), CultureInfo.InvariantCulture); } catch { }
@@ -48,6 +48,12 @@ namespace Rhino
       try { value = (T)Convert.ChangeType(v, typeof(T), CultureInfo.InvariantCulture); return true; } catch { return false; }
     }
 
+    readonly Dictionary<string, object> m_defaults = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+    /// <summary>The value a key has until one is set.</summary>
+    public void SetDefault(string key, bool value) { m_defaults[key] = value; }
+    public void SetDefault(string key, int value) { m_defaults[key] = value; }
+    public void SetDefault(string key, double value) { m_defaults[key] = value; }
+    public void SetDefault(string key, string value) { m_defaults[key] = value; }
     public bool GetBool(string key) { return Get(key, false); }
     public bool GetBool(string key, bool defaultValue) { return Get(key, defaultValue); }
     public bool TryGetBool(string key, out bool value) { return TryGet(key, out value); }

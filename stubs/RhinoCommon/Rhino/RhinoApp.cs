@@ -18,6 +18,26 @@ namespace Rhino
     public static bool IsInternetAccessAllowed { get; set; } = true;
     /// <summary>The host's version.</summary>
     public static Version Version => typeof(RhinoApp).Assembly.GetName().Version;
+    public static int ExeVersion => Version.Major;
+    public static int ExeServiceRelease => Version.Minor;
+    public static string SchemeName => "Default";
+    /// <summary>The stand-in host shows no main window.</summary>
+    public static IntPtr MainWindowHandle() { return IntPtr.Zero; }
+    public static void SetFocusToMainWindow() { }
+    public static void RefreshScreen() { }
+    static readonly int s_main_thread = System.Threading.Thread.CurrentThread.ManagedThreadId;
+    public static bool IsOnMainThread => System.Threading.Thread.CurrentThread.ManagedThreadId == s_main_thread;
+    public static bool InvokeRequired => !IsOnMainThread;
+    /// <summary>Runs the method; the stand-in host has one user-interface thread and calls it in place.</summary>
+    public static void InvokeOnUiThread(Delegate method, params object[] args) { method?.DynamicInvoke(args); }
+    /// <summary>Lets pending window messages run.</summary>
+    public static void Wait() { System.Windows.Forms.Application.DoEvents(); }
+    public static void Wait(int milliseconds) { System.Threading.Thread.Sleep(Math.Max(0, milliseconds)); System.Windows.Forms.Application.DoEvents(); }
+    public static int InCommand() { return 0; }
+    public static event EventHandler Idle;
+    public static event EventHandler Closing;
+    internal static void RaiseIdle() { Idle?.Invoke(null, EventArgs.Empty); }
+    internal static void RaiseClosing() { Closing?.Invoke(null, EventArgs.Empty); }
 
     public static void Write(string message) { Console.Write(message); }
     public static void Write(string format, params object[] args) { Console.Write(format, args); }

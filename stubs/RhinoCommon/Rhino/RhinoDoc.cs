@@ -35,6 +35,9 @@ namespace Rhino
     public DocObjects.Tables.ObjectTable Objects { get; }
     public DocObjects.Tables.LayerTable Layers { get; }
     public DocObjects.Tables.ViewTable Views { get; }
+    Runtime.RuntimeDocumentData m_runtime_data;
+    /// <summary>Values plug-ins keep with the document for the session.</summary>
+    public Runtime.RuntimeDocumentData RuntimeData => m_runtime_data ?? (m_runtime_data = new Runtime.RuntimeDocumentData(this));
     DocObjects.Tables.LinetypeTable m_linetypes;
     public DocObjects.Tables.LinetypeTable Linetypes => m_linetypes ?? (m_linetypes = new DocObjects.Tables.LinetypeTable(this));
     DocObjects.Tables.HatchPatternTable m_hatch_patterns;
@@ -75,6 +78,103 @@ namespace Rhino
     public bool Export(string filePath) { return WriteFile(filePath, new FileIO.FileWriteOptions()); }
     public bool WriteFile(string path, FileIO.FileWriteOptions options) { return PlugIns.FileExportPlugIn.WriteDocument(this, path, options); }
     public UnitSystem ModelUnitSystem { get; set; } = UnitSystem.Millimeters;
+    string[] m_custom_unit_names = new string[2];
+    double[] m_custom_meters = { 1.0, 1.0 };
+    /// <summary>The custom unit of model (true) or page space: its name and size in meters.</summary>
+    public bool GetCustomUnitSystem(bool modelUnits, out string customUnitName, out double metersPerCustomUnit)
+    {
+      int i = modelUnits ? 0 : 1;
+      customUnitName = m_custom_unit_names[i]; metersPerCustomUnit = m_custom_meters[i];
+      return (modelUnits ? ModelUnitSystem : PageUnitSystem) == UnitSystem.CustomUnits;
+    }
+    public void SetCustomUnitSystem(bool modelUnits, string customUnitName, double metersPerCustomUnit, bool scale)
+    {
+      int i = modelUnits ? 0 : 1;
+      double oldMeters = modelUnits ? ModelMetersPerUnit : RhinoMath.MetersPerUnit(PageUnitSystem);
+      m_custom_unit_names[i] = customUnitName; m_custom_meters[i] = metersPerCustomUnit;
+      if (modelUnits) { ModelUnitSystem = UnitSystem.CustomUnits; if (scale && metersPerCustomUnit > 0) ScaleObjects(oldMeters / metersPerCustomUnit); }
+      else PageUnitSystem = UnitSystem.CustomUnits;
+    }
+    double ModelMetersPerUnit => ModelUnitSystem == UnitSystem.CustomUnits ? m_custom_meters[0] : RhinoMath.MetersPerUnit(ModelUnitSystem);
+    void ScaleObjects(double factor)
+    {
+      if (factor == 1.0 || !(factor > 0)) return;
+      var xform = Geometry.Transform.Scale(Geometry.Point3d.Origin, factor);
+      foreach (var o in Objects) o.Geometry?.Transform(xform);
+    }
+    /// <summary>Changes the model units; with scale, objects keep their real size.</summary>
+    public void AdjustModelUnitSystem(UnitSystem newUnitSystem, bool scale)
+    {
+      double factor = RhinoMath.MetersPerUnit(newUnitSystem) > 0 ? ModelMetersPerUnit / RhinoMath.MetersPerUnit(newUnitSystem) : 1.0;
+      ModelUnitSystem = newUnitSystem;
+      if (scale) ScaleObjects(factor);
+    }
+    public void AdjustPageUnitSystem(UnitSystem newUnitSystem, bool scale) { PageUnitSystem = newUnitSystem; }
+    public LengthUnit ModelUnits => ModelUnitSystem == UnitSystem.CustomUnits ? LengthUnit.FromCustomUnitSystem(m_custom_unit_names[0], m_custom_meters[0], UnitSystem.Meters) : LengthUnit.FromKnownUnitSystem(ModelUnitSystem);
+    public string GetUnitSystemName(bool modelUnits, bool capitalize, bool singular, bool abbreviate)
+    {
+      var u = modelUnits ? ModelUnitSystem : PageUnitSystem;
+      string name;
+      if (u == UnitSystem.CustomUnits) name = m_custom_unit_names[modelUnits ? 0 : 1] ?? "custom units";
+      else if (abbreviate) name = UnitAbbreviation(u);
+      else { name = u.ToString().ToLowerInvariant(); if (singular && name.EndsWith("s")) name = name.Substring(0, name.Length - 1); if (name == "feet" && singular) name = "foot"; if (name == "inche") name = "inch"; }
+      if (capitalize && name.Length > 0) name = char.ToUpperInvariant(name[0]) + name.Substring(1);
+      return name;
+    }
+    static string UnitAbbreviation(UnitSystem u)
+    {
+      switch (u)
+      {
+        case UnitSystem.Millimeters: return "mm"; case UnitSystem.Centimeters: return "cm"; case UnitSystem.Meters: return "m";
+        case UnitSystem.Kilometers: return "km"; case UnitSystem.Microns: return "um"; case UnitSystem.Inches: return "in";
+        case UnitSystem.Feet: return "ft"; case UnitSystem.Yards: return "yd"; case UnitSystem.Miles: return "mi"; case UnitSystem.Decimeters: return "dm";
+        default: return u.ToString().ToLowerInvariant();
+      }
+    }
+    public DocObjects.EarthAnchorPoint EarthAnchorPoint { get; set; } = new DocObjects.EarthAnchorPoint();
+    public string Notes { get; set; } = string.Empty;
+    public bool IsAvailable => s_docs.Contains(this);
+    public bool UndoRecordingEnabled { get; set; } = true;
+    public bool UndoRecordingIsActive => m_undo_open > 0;
+    int m_undo_open;
+    public double ModelSpaceHatchScale { get; set; } = 1.0;
+    public bool ModelSpaceHatchScalingEnabled { get; set; }
+    public bool ModelSpaceAnnotationScalingEnabled { get; set; } = true;
+    public double ModelSpaceTextScale { get; set; } = 1.0;
+    public Geometry.MeshingParameterStyle MeshingParameterStyle { get; set; } = Geometry.MeshingParameterStyle.Fast;
+    Geometry.MeshingParameters m_custom_meshing;
+    public Geometry.MeshingParameters GetMeshingParameters(Geometry.MeshingParameterStyle style)
+    {
+      switch (style)
+      {
+        case Geometry.MeshingParameterStyle.Quality: return Geometry.MeshingParameters.QualityRenderMesh;
+        case Geometry.MeshingParameterStyle.Custom: return m_custom_meshing ?? Geometry.MeshingParameters.Default;
+        default: return Geometry.MeshingParameters.FastRenderMesh;
+      }
+    }
+    public Geometry.MeshingParameters GetCurrentMeshingParameters() { return GetMeshingParameters(MeshingParameterStyle); }
+    public void SetCustomMeshingParameters(Geometry.MeshingParameters mp) { m_custom_meshing = mp; }
+    DocObjects.Tables.NamedConstructionPlaneTable m_named_cplanes;
+    public DocObjects.Tables.NamedConstructionPlaneTable NamedConstructionPlanes => m_named_cplanes ?? (m_named_cplanes = new DocObjects.Tables.NamedConstructionPlaneTable(this));
+    DocObjects.Tables.NamedViewTable m_named_views;
+    public DocObjects.Tables.NamedViewTable NamedViews => m_named_views ?? (m_named_views = new DocObjects.Tables.NamedViewTable(this));
+
+    public enum TextureMappingEventType { Added = 0, Deleted = 1, Undeleted = 2, Modified = 3 }
+    public class TextureMappingEventArgs : System.EventArgs
+    {
+      internal TextureMappingEventArgs(RhinoDoc doc, TextureMappingEventType type, Render.TextureMapping oldMapping, Render.TextureMapping newMapping)
+      { Document = doc; EventType = type; OldMapping = oldMapping; NewMapping = newMapping; }
+      public RhinoDoc Document { get; }
+      public TextureMappingEventType EventType { get; }
+      public Render.TextureMapping OldMapping { get; }
+      public Render.TextureMapping NewMapping { get; }
+    }
+    public static event System.EventHandler<TextureMappingEventArgs> TextureMappingEvent;
+    public static event System.EventHandler<DocObjects.RhinoTransformObjectsEventArgs> BeforeTransformObjects;
+    public static event System.EventHandler<DocObjects.RhinoAfterTransformObjectsEventArgs> AfterTransformObjects;
+    public static event System.EventHandler<DocumentOpenEventArgs> BeginOpenDocument;
+    public static event System.EventHandler<DocumentOpenEventArgs> EndOpenDocument;
+    public static event System.EventHandler<DocumentEventArgs> EndOpenDocumentInitialViewUpdate;
     public UnitSystem PageUnitSystem { get; set; } = UnitSystem.Millimeters;
     public double ModelAbsoluteTolerance { get; set; } = 0.001;
     public double ModelRelativeTolerance { get; set; } = 0.01;
@@ -83,9 +183,25 @@ namespace Rhino
     public double PageAbsoluteTolerance { get; set; } = 0.001;
 
     int m_undo_serial;
-    public uint BeginUndoRecord(string description) { return (uint)(++m_undo_serial); }
-    public bool EndUndoRecord(uint undoRecordSerialNumber) { return undoRecordSerialNumber != 0; }
+    public uint BeginUndoRecord(string description) { m_undo_open++; return (uint)(++m_undo_serial); }
+    public bool EndUndoRecord(uint undoRecordSerialNumber) { if (undoRecordSerialNumber == 0) return false; if (m_undo_open > 0) m_undo_open--; return true; }
 
+    public static event System.EventHandler<DocObjects.Tables.LayerTableEventArgs> LayerTableEvent;
+    internal void RaiseLayerTableEvent(DocObjects.Tables.LayerTableEventArgs e) { LayerTableEvent?.Invoke(this, e); }
+    public static event System.EventHandler<DocObjects.Tables.MaterialTableEventArgs> MaterialTableEvent;
+    internal void RaiseMaterialTableEvent(DocObjects.Tables.MaterialTableEventArgs e) { MaterialTableEvent?.Invoke(this, e); }
+    public static event System.EventHandler<DocObjects.Tables.LinetypeTableEventArgs> LinetypeTableEvent;
+    internal void RaiseLinetypeTableEvent(DocObjects.Tables.LinetypeTableEventArgs e) { LinetypeTableEvent?.Invoke(this, e); }
+    public static event System.EventHandler<DocObjects.Tables.LightTableEventArgs> LightTableEvent;
+    internal void RaiseLightTableEvent(DocObjects.Tables.LightTableEventArgs e) { LightTableEvent?.Invoke(this, e); }
+    public static event System.EventHandler<DocObjects.Tables.InstanceDefinitionTableEventArgs> InstanceDefinitionTableEvent;
+    internal void RaiseInstanceDefinitionTableEvent(DocObjects.Tables.InstanceDefinitionTableEventArgs e) { InstanceDefinitionTableEvent?.Invoke(this, e); }
+    public static event System.EventHandler<DocObjects.Tables.HatchPatternTableEventArgs> HatchPatternTableEvent;
+    internal void RaiseHatchPatternTableEvent(DocObjects.Tables.HatchPatternTableEventArgs e) { HatchPatternTableEvent?.Invoke(this, e); }
+    public static event System.EventHandler<DocObjects.Tables.SectionStyleTableEventArgs> SectionStyleTableEvent;
+    internal void RaiseSectionStyleTableEvent(DocObjects.Tables.SectionStyleTableEventArgs e) { SectionStyleTableEvent?.Invoke(this, e); }
+    public static event System.EventHandler<DocObjects.Tables.DimStyleTableEventArgs> DimensionStyleTableEvent;
+    internal void RaiseDimStyleTableEvent(DocObjects.Tables.DimStyleTableEventArgs e) { DimensionStyleTableEvent?.Invoke(this, e); }
     public static event System.EventHandler<DocObjects.RhinoObjectEventArgs> AddRhinoObject;
     public static event System.EventHandler<DocObjects.RhinoObjectEventArgs> UndeleteRhinoObject;
     public static event System.EventHandler<DocumentEventArgs> DocumentPropertiesChanged;

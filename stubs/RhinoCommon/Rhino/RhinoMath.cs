@@ -45,6 +45,8 @@ namespace Rhino
       return min + r;
     }
 
+    public static double MetersPerUnit(UnitSystem units) { return UnitSystemHelper.MetersPerUnit(units); }
+    public const double TwoPI = 2.0 * Math.PI;
     /// <summary>Scale from one unit system to another.</summary>
     public static double UnitScale(UnitSystem from, UnitSystem to)
     {

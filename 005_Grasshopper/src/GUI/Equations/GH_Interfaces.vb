@@ -1300,6 +1300,20 @@ Namespace Grasshopper.Kernel
 
     Sub IsolateObject()
 
+    Property Attributes As IGH_Attributes
+    ReadOnly Property ComponentGuid As Guid
+    ReadOnly Property Exposure As GH_Exposure
+    ReadOnly Property Obsolete As Boolean
+    ReadOnly Property Icon_24x24 As Bitmap
+    Property IconDisplayMode As GH_IconDisplayMode
+
+    Event ObjectChanged As ObjectChangedEventHandler
+    Event AttributesChanged As AttributesChangedEventHandler
+    Event SolutionExpired As SolutionExpiredEventHandler
+    Event DisplayExpired As DisplayExpiredEventHandler
+    Event PreviewExpired As PreviewExpiredEventHandler
+    Event PingDocument As PingDocumentEventHandler
+
 #Region " Events "
     ''' <summary>
     ''' These delegates are nested in the interface, so their full names include it, e.g.
@@ -1339,6 +1353,16 @@ Namespace Grasshopper.Kernel
     ''' Overload that assigns the given Guid instead of generating a new one.
     ''' </summary>
     Sub NewInstanceGuid(ByVal UUID As Guid)
+    Property Name As String
+    Property NickName As String
+    Property Description As String
+    Property Category As String
+    Property SubCategory As String
+    ReadOnly Property InstanceGuid As Guid
+    ReadOnly Property HasCategory As Boolean
+    ReadOnly Property HasSubCategory As Boolean
+    ReadOnly Property InstanceDescription As String
+    ReadOnly Property Keywords As IEnumerable(Of String)
   End Interface 'IGH_InstanceDescription
 
   ''' <summary>
@@ -1408,7 +1432,7 @@ Namespace Grasshopper.Kernel
   Public Interface IGH_PreviewData
     Sub DrawViewportWires(ByVal args As GH_PreviewWireArgs)
     Sub DrawViewportMeshes(ByVal args As GH_PreviewMeshArgs)
-    ReadOnly Property ClippingBox As BoundingBox
+    ReadOnly Property ClippingBox As Rhino.Geometry.BoundingBox
   End Interface 'IGH_PreviewData
 
   Public Interface IGH_PreviewMeshData
@@ -1421,8 +1445,7 @@ Namespace Grasshopper.Kernel
     Sub DrawViewportMeshes(ByVal args As IGH_PreviewArgs)
     Property Hidden() As Boolean
     ReadOnly Property IsPreviewCapable() As Boolean
-    ReadOnly Property ClippingBox() As BoundingBox
-    Property [Hidden]() As Boolean
+    ReadOnly Property ClippingBox() As Rhino.Geometry.BoundingBox
   End Interface 'IGH_PreviewObject
 
   ''' <summary>

@@ -252,7 +252,7 @@ Namespace Grasshopper.Kernel.Data
     ''' <summary>
     ''' Test if a path is valid.
     ''' </summary>
-    Public Function PathExists(ByVal path As GH_Path) As Boolean
+    Public Function PathExists(ByVal path As GH_Path) As Boolean Implements IGH_Structure.PathExists
       Return (m_data.ContainsKey(path))
     End Function
 
@@ -266,7 +266,7 @@ Namespace Grasshopper.Kernel.Data
     ''' <param name="path">Path to look for</param>
     ''' <param name="idx0">Result of the operation.</param>
     ''' <param name="idx1">Result of the operation.</param>
-    Public Sub PathIndex(ByVal path As GH_Path, ByRef idx0 As Integer, ByRef idx1 As Integer)
+    Public Sub PathIndex(ByVal path As GH_Path, ByRef idx0 As Integer, ByRef idx1 As Integer) Implements IGH_Structure.PathIndex
       Dim idx As Integer = m_data.IndexOfKey(path)
       If (idx >= 0) Then
         idx0 = idx
@@ -336,7 +336,7 @@ Namespace Grasshopper.Kernel.Data
     ''' Removes an entire branch from the data set.
     ''' </summary>
     ''' <param name="path">Path of the branch to remove.</param>
-    Public Sub RemovePath(ByVal path As GH_Path)
+    Public Sub RemovePath(ByVal path As GH_Path) Implements IGH_Structure.RemovePath
       m_data.Remove(path)
     End Sub
 
@@ -365,7 +365,7 @@ Namespace Grasshopper.Kernel.Data
     ''' <summary>
     ''' Gets the index of the longest path in the data set.
     ''' </summary>
-    Public Function LongestPathIndex() As Integer
+    Public Function LongestPathIndex() As Integer Implements IGH_Structure.LongestPathIndex
       If (m_data.Count = 0) Then Return (-1)
 
       Dim rc As Integer = (-1)
@@ -387,7 +387,7 @@ Namespace Grasshopper.Kernel.Data
     ''' <summary>
     ''' Gets the index of the shortest path in the data set.
     ''' </summary>
-    Public Function ShortestPathIndex() As Integer
+    Public Function ShortestPathIndex() As Integer Implements IGH_Structure.ShortestPathIndex
       If (m_data.Count = 0) Then Return (-1)
 
       Dim rc As Integer = (-1)
@@ -633,7 +633,7 @@ Namespace Grasshopper.Kernel.Data
     ''' <param name="find">Mandatory. The data branch with this path will be moved to a new location.</param>
     ''' <param name="replace">Mandatory. Null path is not allowed. New path is assigned to the data trapped by
     ''' the "find" path.</param>
-    Public Sub ReplacePath(ByVal find As GH_Path, ByVal replace As GH_Path)
+    Public Sub ReplacePath(ByVal find As GH_Path, ByVal replace As GH_Path) Implements IGH_Structure.ReplacePath
       Dim index As Integer = m_data.IndexOfKey(find)
 
       If (index >= 0) Then
@@ -658,7 +658,7 @@ Namespace Grasshopper.Kernel.Data
     ''' <param name="element">The element value to append to the path. The old data will be tagged
     ''' onto the i'th sub branch of the original.</param>
     ''' <param name="mode">Expansion mode.</param>
-    Public Sub ExpandPath(ByVal path As GH_Path, ByVal element As Integer, ByVal mode As GH_ExpandMode)
+    Public Sub ExpandPath(ByVal path As GH_Path, ByVal element As Integer, ByVal mode As GH_ExpandMode) Implements IGH_Structure.ExpandPath
       If (path Is Nothing) Then Throw New ArgumentNullException("path")
       ' Mode None and an unknown path both leave the structure unchanged without error.
       If (mode = GH_ExpandMode.None) Then Return
@@ -985,7 +985,7 @@ Namespace Grasshopper.Kernel.Data
     ''' <summary>
     ''' Empties the structure.
     ''' </summary>
-    Public Sub Clear()
+    Public Sub Clear() Implements IGH_Structure.Clear
       m_data.Clear()
     End Sub
 
@@ -1014,7 +1014,7 @@ Namespace Grasshopper.Kernel.Data
     ''' Sets the capacity of all branches in the tree.
     ''' </summary>
     ''' <param name="capacity">Capacity of each branch.</param>
-    Public Sub EnsureCapacity(ByVal capacity As Integer)
+    Public Sub EnsureCapacity(ByVal capacity As Integer) Implements IGH_Structure.EnsureCapacity
       For Each l As List(Of T) In Branches
         ' Capacity only ever grows here, and item counts stay the same.
         If l.Capacity < capacity Then l.Capacity = capacity
@@ -1115,7 +1115,7 @@ Namespace Grasshopper.Kernel.Data
     ''' </summary>
     ''' <param name="mode">Graft mode.</param>
     ''' <param name="path">The target path to Graft. This branch will be removed from this structure.</param>
-    Public Sub Graft(ByVal mode As GH_GraftMode, ByVal path As GH_Path)
+    Public Sub Graft(ByVal mode As GH_GraftMode, ByVal path As GH_Path) Implements IGH_Structure.Graft
       If (PathExists(path) = False) Then Return
 
       Dim item_graft As Boolean = ((mode And GH_GraftMode.GraftNullItems) = GH_GraftMode.GraftNullItems)

@@ -34,11 +34,10 @@ Namespace Grasshopper.Kernel.Data
     Sub Flatten(Optional flatten_path As Grasshopper.Kernel.Data.GH_Path = Nothing)
     Sub Graft(path As Grasshopper.Kernel.Data.GH_Path, Optional skip_nulls As Boolean = False)
     Sub Graft(Optional skip_nulls As Boolean = False)
-    Sub MergeStructure([structure] As IGH_Structure, hint As IGH_TypeHint)
+    Sub MergeStructure([structure] As IGH_Structure, hint As Parameters.IGH_TypeHint)
     Sub Clear()
     Sub ClearData()
     Sub TrimExcess()
-    Function AllData() As List(Of T)
   End Interface
 
   Public Interface IGH_Structure

@@ -14,6 +14,14 @@ Partial Public MustInherit Class GH_GeometricGoo(Of T)
     MyBase.New(internal_data)
   End Sub
 
+#Region "geometry"
+  Public MustOverride Function DuplicateGeometry() As IGH_GeometricGoo Implements IGH_GeometricGoo.DuplicateGeometry
+  Public MustOverride ReadOnly Property Boundingbox As BoundingBox Implements IGH_GeometricGoo.Boundingbox
+  Public MustOverride Function GetBoundingBox(xform As Transform) As BoundingBox Implements IGH_GeometricGoo.GetBoundingBox
+  Public MustOverride Function Transform(xform As Transform) As IGH_GeometricGoo Implements IGH_GeometricGoo.Transform
+  Public MustOverride Function Morph(xmorph As SpaceMorph) As IGH_GeometricGoo Implements IGH_GeometricGoo.Morph
+#End Region
+
 #Region "casting"
   Public Overrides Function Duplicate() As IGH_Goo
     ' Subclasses override either this or DuplicateGeometry. If DuplicateGeometry calls Duplicate

@@ -8,10 +8,33 @@ Public MustInherit Class GH_Goo
 
 #Region "Abstract members"
     Public MustOverride Function Duplicate() As IGH_Goo Implements IGH_Goo.Duplicate
-    Public MustOverride Overrides Function ToString() As String
+    Public MustOverride Overrides Function ToString() As String Implements IGH_Goo.ToString
 #End Region
 
 #Region "Virtual members"
+    Public Overridable ReadOnly Property TypeName() As String Implements IGH_Goo.TypeName
+        Get
+            Return Me.GetType().Name
+        End Get
+    End Property
+
+    Public Overridable ReadOnly Property TypeDescription() As String Implements IGH_Goo.TypeDescription
+        Get
+            Return TypeName
+        End Get
+    End Property
+
+    Public Overridable ReadOnly Property IsValidWhyNot() As String Implements IGH_Goo.IsValidWhyNot
+        Get
+            If IsValid Then Return String.Empty
+            Return String.Format("This {0} is not valid.", TypeName)
+        End Get
+    End Property
+
+    Public Overridable Function ScriptVariable() As Object Implements IGH_Goo.ScriptVariable
+        Return Me
+    End Function
+
     Public Overridable Function EmitProxy() As IGH_GooProxy Implements IGH_Goo.EmitProxy
         Return Nothing
     End Function

@@ -23,8 +23,9 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
     /// </summary>
     public static void Register(LanguageRegistry registry)
     {
-      if (registry.OfIdentity(Identity) is null)
-        registry.Register(new CSharpLanguage());
+      lock (registry)
+        if (registry.OfIdentity(Identity) is null)
+          registry.Register(new CSharpLanguage());
     }
 
     public override LanguageIdentity Id => Identity;

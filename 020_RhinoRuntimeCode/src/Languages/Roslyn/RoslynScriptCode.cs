@@ -3,6 +3,9 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Reflection.Metadata;
+using System.Reflection.Metadata.Ecma335;
+using System.Reflection.PortableExecutable;
 using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 
@@ -123,6 +126,40 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
         context.Outputs.Set(output.Key, output.Value);
     }
 
+    /// <summary>
+    /// The script line of the exception's frame in the script method, read from the sequence
+    /// points of the embedded symbols by the frame's IL offset: runtimes that print no line
+    /// numbers (Mono without --debug) still give the offset.
+    /// </summary>
+    bool TryGetScriptLine(Exception exception, out int line)
+    {
+      line = 0;
+      if (m_assemblyData is null || m_entry is null)
+        return false;
+
+      var frame = new System.Diagnostics.StackTrace(exception, false).GetFrames()?
+        .FirstOrDefault(f => f.GetMethod() is MethodBase m && m.MetadataToken == m_entry.MetadataToken && m.Module == m_entry.Module);
+      int offset = frame?.GetILOffset() ?? -1;
+      if (offset < 0)
+        return false;
+
+      using var pe = new PEReader(new MemoryStream(m_assemblyData));
+      var entry = pe.ReadDebugDirectory().FirstOrDefault(e => e.Type == DebugDirectoryEntryType.EmbeddedPortablePdb);
+      if (entry.DataSize == 0)
+        return false;
+
+      using var provider = pe.ReadEmbeddedPortablePdbDebugDirectoryData(entry);
+      var pdb = provider.GetMetadataReader();
+      var method = MetadataTokens.MethodDefinitionHandle(m_entry.MetadataToken);
+      foreach (var point in pdb.GetMethodDebugInformation(method).GetSequencePoints())
+      {
+        if (point.IsHidden || point.Offset > offset)
+          continue;
+        line = pdb.GetString(pdb.GetDocument(point.Document).Name) == ScriptPath ? point.StartLine : 0;
+      }
+      return line > 0;
+    }
+
     protected override Task ExecuteAsync(RunContext context)
     {
       Execute(context);
@@ -137,6 +174,8 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
       var reference = CodeReference.Empty;
       var match = Regex.Match(exception.StackTrace ?? string.Empty, Regex.Escape(ScriptPath) + @":(line )?(?<line>\d+)");
       if (match.Success && int.TryParse(match.Groups["line"].Value, out int line))
+        reference = new CodeReference(Uri, line);
+      else if (TryGetScriptLine(exception, out line))
         reference = new CodeReference(Uri, line);
 
       var type = exception.GetType().Name;

@@ -22,8 +22,9 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
     /// </summary>
     public static void Register(LanguageRegistry registry)
     {
-      if (registry.OfIdentity(Identity) is null)
-        registry.Register(new VBLanguage());
+      lock (registry)
+        if (registry.OfIdentity(Identity) is null)
+          registry.Register(new VBLanguage());
     }
 
     public override LanguageIdentity Id => Identity;

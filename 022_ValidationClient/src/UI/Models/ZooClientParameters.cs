@@ -22,15 +22,14 @@ namespace ValidationClient.UI.Models
     public Func<string, string, string> ValidatePreviousVersionKey { get; set; }
 
     /// <summary>
-    /// Checks a key: an empty key gives None; otherwise the product's check decides (Invalid when
-    /// there is none), and a key whose validation grace period has ended is Invalid.
+    /// Checks a key: the product's check decides (Invalid when there is none), and a key whose
+    /// validation grace period has ended is Invalid without a validation code.
     /// </summary>
     public ValidateResult VerifyLicenseKey(string licenseKey, string validationCode, DateTime validationCodeDateTime, bool gracePeriodExpired, out LicenseData licenseData)
     {
       licenseData = null;
-      if (string.IsNullOrWhiteSpace(licenseKey)) return ValidateResult.None;
       if (ValidateProductKey == null) return ValidateResult.Invalid;
-      var result = ValidateProductKey(licenseKey.Trim(), out licenseData);
+      var result = ValidateProductKey(licenseKey ?? string.Empty, out licenseData);
       if (result == ValidateResult.Success && gracePeriodExpired && string.IsNullOrEmpty(validationCode)) return ValidateResult.Invalid;
       return result;
     }

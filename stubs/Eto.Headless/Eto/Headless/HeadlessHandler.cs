@@ -35,6 +35,13 @@ namespace Eto.Headless
         case "Width": return ((Drawing.Size)Get("Size", typeof(Drawing.Size))).Width;
         case "Height": return ((Drawing.Size)Get("Size", typeof(Drawing.Size))).Height;
       }
+      // a control answers the system font until one is set, and a font its family, as on a real platform
+      if (type == typeof(Drawing.Font) || type == typeof(Drawing.FontFamily))
+      {
+        value = type == typeof(Drawing.Font) ? (object)new Drawing.Font(Drawing.SystemFont.Default) : new Drawing.FontFamily(Drawing.FontFamilies.SansFamilyName);
+        lock (_values) _values[name] = value;
+        return value;
+      }
       return DefaultOf(type);
     }
 

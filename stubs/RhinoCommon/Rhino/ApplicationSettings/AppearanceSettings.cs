@@ -5,5 +5,21 @@ namespace Rhino.ApplicationSettings
   {
     /// <summary>The language of the user interface, as a Windows locale id (1033: English, United States).</summary>
     public static int LanguageIdentifier => 1033;
+    static readonly System.Collections.Generic.Dictionary<PaintColor, System.Drawing.Color> s_paint = new System.Collections.Generic.Dictionary<PaintColor, System.Drawing.Color>
+    {
+      { PaintColor.NormalStart, System.Drawing.Color.FromArgb(240, 240, 240) }, { PaintColor.NormalEnd, System.Drawing.Color.FromArgb(240, 240, 240) },
+      { PaintColor.NormalBorder, System.Drawing.Color.FromArgb(173, 173, 173) }, { PaintColor.HotStart, System.Drawing.Color.FromArgb(229, 241, 251) },
+      { PaintColor.HotEnd, System.Drawing.Color.FromArgb(229, 241, 251) }, { PaintColor.HotBorder, System.Drawing.Color.FromArgb(0, 120, 215) },
+      { PaintColor.PressedStart, System.Drawing.Color.FromArgb(204, 228, 247) }, { PaintColor.PressedEnd, System.Drawing.Color.FromArgb(204, 228, 247) },
+      { PaintColor.PressedBorder, System.Drawing.Color.FromArgb(0, 84, 153) }, { PaintColor.TextEnabled, System.Drawing.Color.Black },
+      { PaintColor.TextDisabled, System.Drawing.Color.FromArgb(109, 109, 109) }, { PaintColor.PanelBackground, System.Drawing.Color.FromArgb(240, 240, 240) },
+      { PaintColor.ActiveViewportTitle, System.Drawing.Color.FromArgb(0, 120, 215) }, { PaintColor.InactiveViewportTitle, System.Drawing.Color.FromArgb(240, 240, 240) },
+    };
+    /// <summary>The interface colour for the code (the light scheme).</summary>
+    public static System.Drawing.Color GetPaintColor(PaintColor whichColor) { return s_paint.TryGetValue(whichColor, out var c) ? c : System.Drawing.SystemColors.Control; }
+    public static void SetPaintColor(PaintColor whichColor, System.Drawing.Color c) { s_paint[whichColor] = c; }
+    public static System.Drawing.Color DefaultLayerColor { get; set; } = System.Drawing.Color.Black;
+    public static System.Drawing.Color LockedObjectColor { get; set; } = System.Drawing.Color.FromArgb(105, 105, 105);
+    public static System.Drawing.Color SelectedObjectColor { get; set; } = System.Drawing.Color.Yellow;
   }
 }

@@ -7,6 +7,7 @@ namespace Rhino.Commands
   {
     internal UndoRedoEventArgs(uint serial, Guid commandId) { UndoSerialNumber = serial; CommandId = commandId; }
     public Guid CommandId { get; }
+    public uint DocumentSerialNumber { get; internal set; }
     public uint UndoSerialNumber { get; }
     public bool IsBeginUndo { get; internal set; }
     public bool IsEndUndo { get; internal set; }

@@ -38,6 +38,7 @@ namespace Rhino.Display
     public string LocalName => DisplayAttributes.LocalName;
     public DisplayPipelineAttributes DisplayAttributes { get; private set; }
     public bool InMenu { get; set; } = true;
+    public bool AllowObjectAssignment { get; set; } = true;
     public bool SupportsShading => DisplayAttributes.ShadingEnabled;
     public void Dispose() { }
     public override string ToString() { return EnglishName; }

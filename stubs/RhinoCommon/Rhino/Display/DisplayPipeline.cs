@@ -62,8 +62,44 @@ namespace Rhino.Display
     public void DrawCurvaturePreview(params object[] args) { }
     public void DrawConstructionPlane(params object[] args) { }
 
-    public void PushModelTransform(Transform xform) { }
-    public void PopModelTransform() { }
+    readonly System.Collections.Generic.Stack<Transform> m_model_transforms = new System.Collections.Generic.Stack<Transform>();
+    /// <summary>The transform applied to drawn geometry: the last pushed one, else identity.</summary>
+    public Transform ModelTransform => m_model_transforms.Count > 0 ? m_model_transforms.Peek() : Transform.Identity;
+    public void PushModelTransform(Transform xform) { m_model_transforms.Push(xform); }
+    public void PopModelTransform() { if (m_model_transforms.Count > 0) m_model_transforms.Pop(); }
+    public bool SupportsShading => DisplayPipelineAttributes.ShadingEnabled;
+    public void DrawLineNoClip(params object[] args) { }
+    public void DrawMarker(params object[] args) { }
+    public void Draw3dText(params object[] args) { }
+    public void DrawGradientLines(params object[] args) { }
+    public void DrawGradientHatch(params object[] args) { }
+    public void DrawBoxCorners(params object[] args) { }
+    public void DrawPointCloud(params object[] args) { }
+    public void DrawLight(params object[] args) { }
+    public void DrawCylinder(params object[] args) { }
+    public void DrawSphere(params object[] args) { }
+    public void DrawCone(params object[] args) { }
+    public void DrawTorus(params object[] args) { }
+    public void DrawCurvatureGraph(params object[] args) { }
+    public void DrawClippingPlaneWires(params object[] args) { }
+    /// <summary>The viewport's world-to-clip transform (row-major, as OpenGL reads it column-major).</summary>
+    public float[] GetOpenGLWorldToClip(bool includeModelTransform)
+    {
+      var info = new DocObjects.ViewportInfo(Viewport);
+      var t = info.GetXform(DocObjects.CoordinateSystem.World, DocObjects.CoordinateSystem.Clip);
+      if (includeModelTransform) t = t * ModelTransform;
+      var m = new float[16];
+      for (int r = 0; r < 4; r++) for (int c = 0; c < 4; c++) m[c * 4 + r] = (float)t[r, c];
+      return m;
+    }
+
+    public static event System.EventHandler<CalculateBoundingBoxEventArgs> CalculateBoundingBox;
+    public static event System.EventHandler<CalculateBoundingBoxEventArgs> CalculateBoundingBoxZoomExtents;
+    public static event System.EventHandler<DrawEventArgs> PreDrawObjects;
+    public static event System.EventHandler<DrawEventArgs> PostDrawObjects;
+    public static event System.EventHandler<DrawEventArgs> PreDrawTransparentObjects;
+    public static event System.EventHandler<DrawEventArgs> DrawForeground;
+    public static event System.EventHandler<DrawEventArgs> DrawOverlay;
     public void PushDepthWriting(bool enable) { }
     public void PopDepthWriting() { }
     public void PushDepthTesting(bool enable) { }

@@ -19,6 +19,20 @@ namespace Rhino.Display
     public System.Drawing.Rectangle ClientRectangle => new System.Drawing.Rectangle(0, 0, MainViewport.Size.Width, MainViewport.Size.Height);
     public System.Drawing.Rectangle ScreenRectangle => ClientRectangle;
     public void Redraw() { }
+    /// <summary>Closes the view: it leaves its document's view table.</summary>
+    public bool Close() { return Document != null && Document.Views.Remove(this); }
+    public static event EventHandler<ViewEventArgs> Create;
+    public static event EventHandler<ViewEventArgs> Destroy;
+    public static event EventHandler<ViewEventArgs> SetActive;
+    public static event EventHandler<ViewEventArgs> Rename;
+    public static event EventHandler<ViewEventArgs> Modified;
+    internal static void RaiseCreate(RhinoView view) { Create?.Invoke(view, new ViewEventArgs(view)); }
+    internal static void RaiseDestroy(RhinoView view) { Destroy?.Invoke(view, new ViewEventArgs(view)); }
+    internal static void RaiseRename(RhinoView view) { Rename?.Invoke(view, new ViewEventArgs(view)); }
+    internal static void RaiseModified(RhinoView view) { Modified?.Invoke(view, new ViewEventArgs(view)); }
+    /// <summary>Views draw nothing, so there is no picture.</summary>
+    public System.Drawing.Bitmap CaptureToBitmap() { return null; }
+    public System.Drawing.Bitmap CaptureToBitmap(System.Drawing.Size size) { return null; }
     public override string ToString() { return MainViewport.Name; }
   }
 }

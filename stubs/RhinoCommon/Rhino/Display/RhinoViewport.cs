@@ -53,7 +53,90 @@ namespace Rhino.Display
     public bool ZoomExtents() { return true; }
     public bool ZoomBoundingBox(BoundingBox box) { return box.IsValid; }
     public Plane GetFrustumNearPlane() { return new Plane(CameraLocation, CameraDirection); }
-    public Transform GetTransform(DocObjects.CoordinateSystem sourceSystem, DocObjects.CoordinateSystem destinationSystem) { return Transform.Identity; }
+    public bool GetFrustumNearPlane(out Plane plane) { plane = Snapshot().FrustumNearPlane; return plane.IsValid; }
+    public bool GetFrustumFarPlane(out Plane plane) { plane = Snapshot().FrustumFarPlane; return plane.IsValid; }
+    public Transform GetTransform(DocObjects.CoordinateSystem sourceSystem, DocObjects.CoordinateSystem destinationSystem) { return Snapshot().GetXform(sourceSystem, destinationSystem); }
+
+    double[] m_frustum; // left, right, bottom, top, near, far; null until a projection is set
+    /// <summary>The viewport's camera, frustum and screen port as a viewport description.</summary>
+    DocObjects.ViewportInfo Snapshot()
+    {
+      var vi = new DocObjects.ViewportInfo(this);
+      if (m_frustum != null) vi.SetFrustum(m_frustum[0], m_frustum[1], m_frustum[2], m_frustum[3], m_frustum[4], m_frustum[5]);
+      return vi;
+    }
+    public ViewportType ViewportType => ParentView is RhinoPageView ? ViewportType.PageViewMainViewport : ViewportType.StandardModelingViewport;
+    public bool SetViewProjection(DocObjects.ViewportInfo projection, bool updateTargetLocation)
+    {
+      if (projection == null || !projection.IsValid) return false;
+      IsParallelProjection = projection.IsParallelProjection;
+      CameraLocation = projection.CameraLocation;
+      CameraDirection = projection.CameraDirection;
+      CameraUp = projection.CameraUp;
+      if (projection.ScreenPort.Width > 0 && projection.ScreenPort.Height > 0) Size = projection.ScreenPort.Size;
+      m_frustum = new[] { projection.FrustumLeft, projection.FrustumRight, projection.FrustumBottom, projection.FrustumTop, projection.FrustumNear, projection.FrustumFar };
+      ChangeCounter++;
+      return true;
+    }
+    public uint ChangeCounter { get; private set; }
+    public bool LockedProjection { get; set; }
+    public DisplayModeDescription DisplayMode { get; set; } = DisplayModeDescription.GetDisplayMode(DisplayModeDescription.WireframeId);
+    public Vector3d CameraX => Snapshot().CameraX;
+    public Vector3d CameraY => Snapshot().CameraY;
+    public Vector3d CameraZ => Snapshot().CameraZ;
+    public double Camera35mmLensLength { get { return Snapshot().Camera35mmLensLength; } set { var vi = Snapshot(); vi.Camera35mmLensLength = value; SetViewProjection(vi, false); } }
+    public bool GetCameraFrame(out Plane frame) { var vi = Snapshot(); frame = new Plane(vi.CameraLocation, vi.CameraX, vi.CameraY); return vi.IsValidCamera; }
+    public double ScreenPortAspect => Size.Height == 0 ? 0 : (double)Size.Width / Size.Height;
+    public System.Drawing.Rectangle GetScreenPort() { return Bounds; }
+    public bool GetWorldToScreenScale(Point3d pointInFrustum, out double pixelsPerUnit)
+    {
+      pixelsPerUnit = Snapshot().GetWorldToScreenScale(pointInFrustum);
+      return pixelsPerUnit > 0;
+    }
+    /// <summary>The world line under the screen point, from the near to the far plane.</summary>
+    public bool GetFrustumLine(double screenX, double screenY, out Line worldLine)
+    {
+      var s2w = Snapshot().GetXform(DocObjects.CoordinateSystem.Screen, DocObjects.CoordinateSystem.World);
+      worldLine = new Line(s2w * new Point3d(screenX, screenY, 0), s2w * new Point3d(screenX, screenY, 1));
+      return worldLine.IsValid;
+    }
+    /// <summary>World to pick-clip space: the pixel box around the point becomes the clip cube.</summary>
+    public Transform GetPickTransform(System.Drawing.Point clientPoint) { return GetPickTransform(new System.Drawing.Rectangle(clientPoint.X - 1, clientPoint.Y - 1, 3, 3)); }
+    public Transform GetPickTransform(int clientX, int clientY) { return GetPickTransform(new System.Drawing.Point(clientX, clientY)); }
+    public Transform GetPickTransform(System.Drawing.Rectangle clientRectangle)
+    {
+      double w = Math.Max(1, Size.Width), h = Math.Max(1, Size.Height);
+      double cx = 2 * (clientRectangle.Left + 0.5 * clientRectangle.Width) / w - 1, cy = 1 - 2 * (clientRectangle.Top + 0.5 * clientRectangle.Height) / h;
+      var pick = Transform.Identity;
+      pick.M00 = w / Math.Max(1, clientRectangle.Width); pick.M03 = -cx * pick.M00;
+      pick.M11 = h / Math.Max(1, clientRectangle.Height); pick.M13 = -cy * pick.M11;
+      return pick * Snapshot().GetXform(DocObjects.CoordinateSystem.World, DocObjects.CoordinateSystem.Clip);
+    }
+    /// <summary>True when the point (or box) is inside the view frustum.</summary>
+    public bool IsVisible(Point3d point)
+    {
+      var clip = Snapshot().GetXform(DocObjects.CoordinateSystem.World, DocObjects.CoordinateSystem.Clip) * point;
+      return Math.Abs(clip.X) <= 1 && Math.Abs(clip.Y) <= 1 && Math.Abs(clip.Z) <= 1;
+    }
+    public bool IsVisible(BoundingBox bbox)
+    {
+      if (!bbox.IsValid) return false;
+      foreach (var c in bbox.GetCorners()) if (IsVisible(c)) return true;
+      return IsVisible(bbox.Center);
+    }
+
+    readonly System.Collections.Generic.Dictionary<string, string> m_user_strings = new System.Collections.Generic.Dictionary<string, string>();
+    public bool SetUserString(string key, string value) { if (key == null) return false; if (value == null) m_user_strings.Remove(key); else m_user_strings[key] = value; return true; }
+    public string GetUserString(string key) { m_user_strings.TryGetValue(key ?? string.Empty, out var v); return v; }
+    public int UserStringCount => m_user_strings.Count;
+    public System.Collections.Specialized.NameValueCollection GetUserStrings()
+    {
+      var c = new System.Collections.Specialized.NameValueCollection();
+      foreach (var kv in m_user_strings) c.Add(kv.Key, kv.Value);
+      return c;
+    }
+    public bool SetUserStrings(System.Collections.Specialized.NameValueCollection strings) { if (strings != null) foreach (string k in strings.AllKeys) SetUserString(k, strings[k]); return true; }
+    public bool DeleteUserString(string key) { return m_user_strings.Remove(key ?? string.Empty); }
     public override string ToString() { return Name; }
   }
 }

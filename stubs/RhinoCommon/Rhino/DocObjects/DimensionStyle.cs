@@ -164,6 +164,10 @@ namespace Rhino.DocObjects
     public void ClearFieldOverride(Field field) { m_overrides.Remove(field); }
     public void ClearAllFieldOverrides() { m_overrides.Clear(); }
     public bool HasFieldOverrides => m_overrides.Count > 0;
+    internal void CopyField(DimensionStyle source, Field field)
+    {
+      if (source.m_values.TryGetValue(field, out var v)) m_values[field] = v; else m_values.Remove(field);
+    }
 
     public Font Font { get { return Get(new Font("Arial"), Field.Font); } set { Set(Field.Font, value); } }
     public Guid ArrowBlockId1 { get { return Get(Guid.Empty, Field.ArrowBlockId1); } set { Set(Field.ArrowBlockId1, value); } }
@@ -254,6 +258,8 @@ namespace Rhino.DocObjects
     public double LineSpaceScale { get { return Get(1.0, Field.LineSpaceScale); } set { Set(Field.LineSpaceScale, value); } }
     public bool UseKerning { get { return Get(false, Field.UseKerning); } set { Set(Field.UseKerning, value); } }
 
+    public double AlternateDimensionScale { get; set; } = 1.0;
+    public static DimensionStyle Unset => new DimensionStyle();
     public double LeaderContentAngle { get { return RhinoMath.ToDegrees(LeaderContentAngleRadians); } set { LeaderContentAngleRadians = RhinoMath.ToRadians(value); } }
 
     /// <summary>Multiplies the length settings by the scale.</summary>

@@ -6,7 +6,64 @@ namespace Rhino.DocObjects
 {
   public class Font
   {
+    public enum FontWeight { Unset = 0, Thin = 1, Ultralight = 2, Light = 3, Normal = 4, Medium = 5, Semibold = 6, Bold = 7, Ultrabold = 8, Heavy = 9 }
+    public enum FontStyle { Unset = 0, Upright = 1, Italic = 2, Oblique = 3 }
+    public enum FontStretch { Unset = 0, Ultracondensed = 1, Extracondensed = 2, Condensed = 3, Semicondensed = 4, Medium = 5, Semiexpanded = 6, Expanded = 7, Extraexpanded = 8, Ultraexpanded = 9 }
+
     public Font(string familyName) { FamilyName = familyName; }
+    public Font(string familyName, FontWeight weight, FontStyle style, bool underlined, bool strikethrough)
+    {
+      FamilyName = familyName; Weight = weight; Style = style; Underlined = underlined; Strikeout = strikethrough;
+    }
+
+    public FontWeight Weight { get; } = FontWeight.Normal;
+    public FontStyle Style { get; } = FontStyle.Upright;
+    public FontStretch Stretch { get; } = FontStretch.Medium;
+    public bool Underlined { get; }
+    public bool Strikeout { get; }
+    public bool Bold => Weight >= FontWeight.Semibold;
+    public bool Italic => Style == FontStyle.Italic || Style == FontStyle.Oblique;
+    public string EnglishFamilyName => FamilyName;
+    public string FamilyPlusFaceName => FamilyName + " " + Description;
+    public string PostScriptName => (FamilyName ?? string.Empty).Replace(" ", "") + (Description == "Regular" ? "" : "-" + Description.Replace(" ", ""));
+    /// <summary>The face: weight and style, e.g. "Bold Italic" or "Regular".</summary>
+    public string Description
+    {
+      get
+      {
+        var parts = new System.Collections.Generic.List<string>();
+        if (Weight != FontWeight.Normal && Weight != FontWeight.Unset) parts.Add(Weight.ToString());
+        if (Style == FontStyle.Italic || Style == FontStyle.Oblique) parts.Add(Style.ToString());
+        return parts.Count == 0 ? "Regular" : string.Join(" ", parts);
+      }
+    }
+    public bool IsSymbolFont
+    {
+      get { var n = FamilyName ?? string.Empty; return n.IndexOf("Symbol", StringComparison.OrdinalIgnoreCase) >= 0 || n.IndexOf("Wingdings", StringComparison.OrdinalIgnoreCase) >= 0 || n.IndexOf("Webdings", StringComparison.OrdinalIgnoreCase) >= 0; }
+    }
+
+    /// <summary>The fonts installed here: each family in its regular face, and bold/italic faces where the family has them.</summary>
+    public static Font[] InstalledFonts()
+    {
+      var list = new System.Collections.Generic.List<Font>();
+      using (var fonts = new System.Drawing.Text.InstalledFontCollection())
+        foreach (var family in fonts.Families)
+        {
+          list.Add(new Font(family.Name));
+          if (family.IsStyleAvailable(System.Drawing.FontStyle.Bold)) list.Add(new Font(family.Name, FontWeight.Bold, FontStyle.Upright, false, false));
+          if (family.IsStyleAvailable(System.Drawing.FontStyle.Italic)) list.Add(new Font(family.Name, FontWeight.Normal, FontStyle.Italic, false, false));
+        }
+      return list.ToArray();
+    }
+    public static Font[] InstalledFonts(string familyName)
+    {
+      return InstalledFonts().Where(f => string.Equals(f.FamilyName, familyName, StringComparison.OrdinalIgnoreCase)).ToArray();
+    }
+    public static string[] AvailableFontFaceNames()
+    {
+      using (var fonts = new System.Drawing.Text.InstalledFontCollection())
+        return fonts.Families.Select(f => f.Name).ToArray();
+    }
 
     public string FamilyName { get; }
     public string FaceName => FamilyName;

@@ -21,6 +21,8 @@ namespace Rhino.DocObjects
     public double AngleRadians { get; set; }
     public double AngleDegrees { get { return RhinoMath.ToDegrees(AngleRadians); } set { AngleRadians = RhinoMath.ToRadians(value); } }
     public Point2d BasePoint { get; set; }
+    public double Angle { get { return AngleRadians; } set { AngleRadians = value; } }
+    public double[] GetDashes() { return m_dashes.ToArray(); }
     public Vector2d Offset { get; set; }
     public int DashCount => m_dashes.Count;
     public double PatternLength => m_dashes.Sum(Math.Abs);

@@ -9,6 +9,7 @@ namespace Rhino.DocObjects
     public Layer() { Id = Guid.NewGuid(); Color = Color.Black; IsVisible = true; Index = -1; }
     public static Layer GetDefaultLayerProperties() { return new Layer(); }
     public override ModelComponentType ComponentType => ModelComponentType.Layer;
+    internal Layer ShallowCopy() { return (Layer)MemberwiseClone(); }
     public string FullPath
     {
       get
@@ -31,6 +32,43 @@ namespace Rhino.DocObjects
     public int RenderMaterialIndex { get; set; } = -1;
     public double PlotWeight { get; set; }
     public bool CommitChanges() { return Document != null; }
+    public int SectionStyleIndex { get; set; } = -1;
+    public int SortIndex => Index;
+    /// <summary>Visibility the layer returns to when its parent is turned back on.</summary>
+    public bool PersistentVisibility { get; set; } = true;
+    public bool ModelPersistentVisibility { get; set; } = true;
+    public bool ModelIsVisible { get; set; } = true;
+    public bool PerViewportIsVisibleInNewDetails { get; set; } = true;
+    bool m_persistent_locking;
+    public bool GetPersistentLocking() { return m_persistent_locking; }
+    public void SetPersistentLocking(bool persistentLocking) { m_persistent_locking = persistentLocking; }
+    SectionStyle m_custom_section_style;
+    public SectionStyle GetCustomSectionStyle() { return m_custom_section_style?.Duplicate(); }
+    public void SetCustomSectionStyle(SectionStyle sectionStyle) { m_custom_section_style = sectionStyle?.Duplicate(); }
+    public void RemoveCustomSectionStyle() { m_custom_section_style = null; }
+    /// <summary>Copies the settings (not the name, id or index) of another layer.</summary>
+    public void CopyAttributesFrom(Layer otherLayer)
+    {
+      if (otherLayer == null) return;
+      Color = otherLayer.Color; PlotColor = otherLayer.PlotColor; IsVisible = otherLayer.IsVisible; IsLocked = otherLayer.IsLocked;
+      IsExpanded = otherLayer.IsExpanded; LinetypeIndex = otherLayer.LinetypeIndex; RenderMaterialIndex = otherLayer.RenderMaterialIndex;
+      PlotWeight = otherLayer.PlotWeight; SectionStyleIndex = otherLayer.SectionStyleIndex; ParentLayerId = otherLayer.ParentLayerId;
+      m_custom_section_style = otherLayer.m_custom_section_style?.Duplicate();
+    }
+    /// <summary>The direct children of the layer in its document, or null when it has none.</summary>
+    public Layer[] GetChildren()
+    {
+      if (Document == null) return null;
+      var children = System.Linq.Enumerable.ToArray(System.Linq.Enumerable.Where(Document.Layers, l => !l.IsDeleted && l.ParentLayerId == Id));
+      return children.Length == 0 ? null : children;
+    }
+    public Layer ParentLayer(bool rootLevelParent)
+    {
+      if (Document == null || ParentLayerId == Guid.Empty) return null;
+      var parent = Document.Layers.FindId(ParentLayerId);
+      while (rootLevelParent && parent != null && parent.ParentLayerId != Guid.Empty) parent = Document.Layers.FindId(parent.ParentLayerId);
+      return parent;
+    }
     public override string ToString() { return FullPath; }
   }
 }

@@ -31,6 +31,8 @@ namespace Rhino.DocObjects
     public Guid RenderPlugInId { get; set; }
     public Guid RenderMaterialInstanceId { get; set; }
     public bool IsDefaultMaterial => Index < 0;
+    /// <summary>The render material this material stands for in its document, or null.</summary>
+    public Render.RenderMaterial RenderMaterial => Document == null || RenderMaterialInstanceId == Guid.Empty ? null : Render.RenderContent.FromId(Document, RenderMaterialInstanceId) as Render.RenderMaterial;
 
     public void Default()
     {

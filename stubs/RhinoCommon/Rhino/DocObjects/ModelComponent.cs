@@ -117,6 +117,8 @@ namespace Rhino.DocObjects
     public static bool ModelComponentTypeIgnoresCase(ModelComponentType type) { return ModelComponentTypeRequiresUniqueName(type); }
     public static bool ModelComponentTypeIncludesParent(ModelComponentType type) { return type == ModelComponentType.Layer; }
 
+    public static string NamePathSeparator => "::";
+    public static string NameReferenceDelimiter => " : ";
     public override string ToString() { return m_name ?? string.Empty; }
   }
 }

@@ -34,6 +34,13 @@ namespace Rhino.DocObjects
     public PointCloud PointCloud() { return Geometry() as PointCloud; }
     public TextDot TextDot() { return Geometry() as TextDot; }
     public Mesh Mesh() { return Geometry() as Mesh; }
+    public Geometry.TextEntity TextEntity() { return Geometry() as Geometry.TextEntity; }
+    public Geometry.SubD SubD() { return Geometry() as Geometry.SubD; }
+    public Geometry.Hatch Hatch() { return Geometry() as Geometry.Hatch; }
+    public Geometry.Light Light() { return Geometry() as Geometry.Light; }
+    public Geometry.ClippingPlaneSurface ClippingPlaneSurface() { return Geometry() as Geometry.ClippingPlaneSurface; }
+    public Geometry.Surface Surface() { return Geometry() as Geometry.Surface; }
+    public Geometry.Extrusion Extrusion() { return Geometry() as Geometry.Extrusion; }
     public Brep Brep() { return (m_object?.Geometry as Brep) ?? (Geometry() as Brep); }
 
     public void Dispose() { }

@@ -17,6 +17,13 @@ namespace Rhino.DocObjects
     public string Name { get; set; }
     public int LayerIndex { get; set; }
     public Color ObjectColor { get; set; }
+    /// <summary>The colour the object is drawn with: its own, or its layer's.</summary>
+    public Color DrawColor(RhinoDoc document)
+    {
+      if (ColorSource == ObjectColorSource.ColorFromObject) return ObjectColor;
+      var layer = document?.Layers.FindIndex(LayerIndex);
+      return layer?.Color ?? ObjectColor;
+    }
     public ObjectColorSource ColorSource { get; set; }
     public ObjectMode Mode { get; set; }
     public bool Visible { get; set; }
@@ -38,6 +45,13 @@ namespace Rhino.DocObjects
     }
     public string Url { get; set; }
     public ObjectLinetypeSource LinetypeSource { get; set; }
+    public SectionLabelStyle ClippingPlaneLabelStyle { get; set; } = SectionLabelStyle.None;
+    Geometry.Plane m_object_frame = Geometry.Plane.Unset;
+    /// <summary>The object's frame: the one set, else the world XY plane.</summary>
+    public Geometry.Plane ObjectFrame() { return m_object_frame.IsValid ? m_object_frame : Geometry.Plane.WorldXY; }
+    public Geometry.Plane ObjectFrame(Geometry.ComponentIndex ci) { return ObjectFrame(); }
+    public void SetObjectFrame(Geometry.Plane plane) { m_object_frame = plane; }
+    public void SetObjectFrame(Geometry.Transform xform) { var p = Geometry.Plane.WorldXY; p.Transform(xform); m_object_frame = p; }
     public double LinetypePatternScale { get; set; } = 1.0;
     public ObjectPlotWeightSource PlotWeightSource { get; set; }
     public ObjectPlotColorSource PlotColorSource { get; set; }

@@ -27,6 +27,8 @@ namespace Rhino.DocObjects
       else if (geometry is TextDot) obj = new TextDotObject();
       else if (geometry is Mesh) obj = new MeshObject();
       else if (geometry is InstanceReferenceGeometry) obj = new InstanceObject();
+      else if (geometry is SubD) obj = new SubDObject();
+      else if (geometry is ClippingPlaneSurface) obj = new ClippingPlaneObject();
       else obj = CreateMore(geometry) ?? new RhinoObject();
       obj.m_geometry = geometry;
       return obj;
@@ -148,6 +150,74 @@ namespace Rhino.DocObjects
     }
 
     public virtual GeometryBase DuplicateGeometry() { return m_geometry?.Duplicate(); }
+
+    /// <summary>The object's meshes: a mesh object's mesh, or the triangulated faces of a brep, extrusion or surface.</summary>
+    public Mesh[] GetMeshes(MeshType meshType)
+    {
+      switch (m_geometry)
+      {
+        case Mesh m: return new[] { m };
+        case Brep b: return Mesh.CreateFromBrep(b) ?? new Mesh[0];
+        case Surface srf: var brep = srf.ToBrep(); return brep == null ? new Mesh[0] : Mesh.CreateFromBrep(brep) ?? new Mesh[0];
+        default: return new Mesh[0];
+      }
+    }
+    public Mesh[] GetMeshes() { return GetMeshes(MeshType.Render); }
+    public int MeshCount(MeshType meshType, MeshingParameters parameters) { return GetMeshes(meshType).Length; }
+    public int CreateMeshes(MeshType meshType, MeshingParameters parameters, bool ignoreCustomParameters) { return GetMeshes(meshType).Length; }
+    public bool GripsOn { get; set; }
+
+    [Flags]
+    public enum ObjectFrameFlags { None = 0 }
+    /// <summary>The object's frame: the world plane moved to the centre of its bounding box.</summary>
+    public Plane ObjectFrame() { return ObjectFrame(ObjectFrameFlags.None); }
+    public Plane ObjectFrame(ObjectFrameFlags flags)
+    {
+      var bb = GetBoundingBox();
+      var p = Plane.WorldXY;
+      if (bb.IsValid) p.Origin = bb.Center;
+      return p;
+    }
+
+    readonly Dictionary<int, Render.TextureMapping> m_mappings = new Dictionary<int, Render.TextureMapping>();
+    public int[] GetTextureChannels() { var keys = new List<int>(m_mappings.Keys); keys.Sort(); return keys.ToArray(); }
+    public bool HasTextureMapping() { return m_mappings.Count > 0; }
+    public Render.TextureMapping GetTextureMapping(int channel) { m_mappings.TryGetValue(channel, out var m); return m; }
+    public Render.TextureMapping GetTextureMapping(int channel, out Transform objectTransform)
+    {
+      objectTransform = Transform.Identity;
+      return GetTextureMapping(channel);
+    }
+    public int SetTextureMapping(int channel, Render.TextureMapping tm) { return SetTextureMapping(channel, tm, Transform.Identity); }
+    public int SetTextureMapping(int channel, Render.TextureMapping tm, Transform objectTransform)
+    {
+      if (tm == null) { m_mappings.Remove(channel); return -1; }
+      m_mappings[channel] = tm;
+      return channel;
+    }
+    /// <summary>The render material the object uses, found through its material index in the document.</summary>
+    public Render.RenderMaterial RenderMaterial
+    {
+      get
+      {
+        var doc = Document;
+        if (doc == null || m_attributes == null) return null;
+        int index = m_attributes.MaterialSource == ObjectMaterialSource.MaterialFromLayer ? (doc.Layers.FindIndex(m_attributes.LayerIndex)?.RenderMaterialIndex ?? -1) : m_attributes.MaterialIndex;
+        var material = doc.Materials.FindIndex(index);
+        return material == null ? null : Render.RenderContent.FromId(doc, material.RenderMaterialInstanceId) as Render.RenderMaterial;
+      }
+      set
+      {
+        var doc = Document;
+        if (doc == null || m_attributes == null) return;
+        if (value == null) { m_attributes.MaterialIndex = -1; return; }
+        if (doc.RenderMaterials.Find(value.Id) == null) doc.RenderMaterials.Add(value);
+        var m = value.ToMaterial(Render.RenderTexture.TextureGeneration.Skip);
+        int index = doc.Materials.Add(m);
+        m_attributes.MaterialIndex = index;
+        m_attributes.MaterialSource = ObjectMaterialSource.MaterialFromObject;
+      }
+    }
     public BoundingBox GetBoundingBox() { return m_geometry?.GetBoundingBox(true) ?? BoundingBox.Unset; }
 
     public override string ToString() { return ShortDescription(false) + " " + Id; }

@@ -4,6 +4,8 @@ namespace Rhino.FileIO
   public class FileWriteOptions
   {
     public bool WriteSelectedObjectsOnly { get; set; }
+    public bool WriteGeometryOnly { get; set; }
+    public RhinoDoc RhinoDoc { get; set; }
     public bool SuppressDialogBoxes { get; set; }
     public bool IncludeRenderMeshes { get; set; } = true;
     public bool IncludeHistory { get; set; } = true;

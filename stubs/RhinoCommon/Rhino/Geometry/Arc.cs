@@ -36,6 +36,21 @@ namespace Rhino.Geometry
     public double Angle { get { return m_angle.Length; } set { m_angle = new Interval(m_angle.T0, m_angle.T0 + value); } }
     public double AngleDegrees { get { return RhinoMath.ToDegrees(Angle); } set { Angle = RhinoMath.ToRadians(value); } }
     public double StartAngle => m_angle.T0;
+    public double StartAngleDegrees => RhinoMath.ToDegrees(m_angle.T0);
+    public double EndAngleDegrees => RhinoMath.ToDegrees(m_angle.T1);
+    public static Arc Unset => new Arc(Plane.Unset, RhinoMath.UnsetValue, RhinoMath.UnsetValue);
+    /// <summary>The angle parameter of the arc point closest to the test point.</summary>
+    public double ClosestParameter(Point3d testPoint)
+    {
+      m_plane.ClosestParameter(testPoint, out double x, out double y);
+      double a = Math.Atan2(y, x);
+      double lo = m_angle.Min, hi = m_angle.Max;
+      while (a < lo) a += 2 * Math.PI;
+      while (a > lo + 2 * Math.PI) a -= 2 * Math.PI;
+      if (a <= hi) return a;
+      return PointAt(lo).DistanceTo(testPoint) <= PointAt(hi).DistanceTo(testPoint) ? lo : hi;
+    }
+    public Point3d ClosestPoint(Point3d testPoint) { return PointAt(ClosestParameter(testPoint)); }
     public double EndAngle => m_angle.T1;
     public double Length => Math.Abs(Angle * m_radius);
     public bool IsValid => m_plane.IsValid && m_radius > 0 && m_angle.Length != 0;

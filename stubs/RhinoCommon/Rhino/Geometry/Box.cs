@@ -51,5 +51,13 @@ namespace Rhino.Geometry
       return true;
     }
     public Brep ToBrep() { return Brep.CreateFromBox(this); }
+    /// <summary>Moves the base plane's origin to the point; the box stays where it is.</summary>
+    public void RepositionBasePlane(Point3d origin)
+    {
+      m_plane.ClosestParameter(origin, out double s, out double t);
+      double w = (origin - m_plane.Origin) * m_plane.ZAxis;
+      m_plane.Origin = m_plane.PointAt(s, t, w);
+      m_dx = new Interval(m_dx.T0 - s, m_dx.T1 - s); m_dy = new Interval(m_dy.T0 - t, m_dy.T1 - t); m_dz = new Interval(m_dz.T0 - w, m_dz.T1 - w);
+    }
   }
 }

@@ -47,6 +47,35 @@ namespace Rhino.Geometry
     public bool IsManifold => EdgeLines().All(e => EdgeUseCount(e) <= 2);
     public bool IsSurface => m_faces.Count == 1;
     public int FaceCount => m_faces.Count;
+    public Collections.BrepFaceList Faces => new Collections.BrepFaceList(this);
+    internal Dictionary<int, System.Drawing.Color> m_face_colors = new Dictionary<int, System.Drawing.Color>();
+    /// <summary>Outward when the divergence volume is positive, inward when negative, none for open breps.</summary>
+    public BrepSolidOrientation SolidOrientation
+    {
+      get
+      {
+        if (!IsSolid) return BrepSolidOrientation.None;
+        double v = GetVolume();
+        return v > 0 ? BrepSolidOrientation.Outward : v < 0 ? BrepSolidOrientation.Inward : BrepSolidOrientation.Unknown;
+      }
+    }
+    /// <summary>One planar face per closed planar polyline curve; other curves give no face.</summary>
+    public static Brep[] CreatePlanarBreps(IEnumerable<Curve> inputLoops, double tolerance)
+    {
+      var result = new List<Brep>();
+      if (inputLoops == null) return null;
+      foreach (var c in inputLoops)
+      {
+        if (c == null || !c.IsClosed || !c.TryGetPlane(out _, Math.Max(tolerance, RhinoMath.ZeroTolerance)) || !c.TryGetPolyline(out Polyline pl)) continue;
+        var pts = pl.Take(pl.Count - 1).ToList();
+        if (pts.Count >= 3) result.Add(new Brep(new[] { pts }));
+      }
+      return result.Count == 0 ? null : result.ToArray();
+    }
+    public static Brep[] CreatePlanarBreps(Curve inputLoop, double tolerance) { return CreatePlanarBreps(new[] { inputLoop }, tolerance); }
+    public Collections.BrepEdgeList Edges => new Collections.BrepEdgeList(this);
+    /// <summary>A brep from a surface that has a polygon form (plane surfaces, faces, polyline extrusions); null otherwise.</summary>
+    public static Brep CreateFromSurface(Surface surface) { return surface?.ToBrep(); }
 
     public Curve[] DuplicateEdgeCurves() { return EdgeLines().Select(l => (Curve)new LineCurve(l)).ToArray(); }
     public Curve[] DuplicateEdgeCurves(bool nakedOnly)

@@ -220,6 +220,76 @@ namespace Rhino.Geometry
 
     public virtual bool Reverse() { return false; }
     public Curve DuplicateCurve() { return (Curve)Duplicate(); }
+    /// <summary>A copy projected onto the plane along its normal.</summary>
+    public static Curve ProjectToPlane(Curve curve, Plane plane)
+    {
+      if (curve == null || !plane.IsValid) return null;
+      var c = (Curve)curve.Duplicate();
+      return c.Transform(Geometry.Transform.PlanarProjection(plane)) ? c : null;
+    }
+    /// <summary>A NURBS curve through the points (chord-length parameters, averaged knots); end tangents are not imposed.</summary>
+    public static Curve CreateInterpolatedCurve(IEnumerable<Point3d> points, int degree, CurveKnotStyle knots, Vector3d startTangent, Vector3d endTangent)
+    {
+      var q = points?.ToList() ?? new List<Point3d>();
+      int n = q.Count;
+      if (n < 2) return null;
+      int p = Math.Max(1, Math.Min(degree, n - 1));
+      var u = new double[n];
+      double total = 0;
+      for (int i = 1; i < n; i++) { double d = q[i].DistanceTo(q[i - 1]); if (knots == CurveKnotStyle.ChordSquareRoot) d = Math.Sqrt(d); if (knots == CurveKnotStyle.Uniform) d = 1; total += d; u[i] = total; }
+      if (total <= 0) return null;
+      for (int i = 1; i < n; i++) u[i] /= total;
+      var U = new double[n + p + 1];
+      for (int i = n; i < U.Length; i++) U[i] = 1.0;
+      for (int j = 1; j < n - p; j++) { double s = 0; for (int i = j; i < j + p; i++) s += u[i]; U[j + p] = s / p; }
+      var A = new Matrix(n, n);
+      for (int i = 0; i < n; i++) { var b = Basis(U, p, n, u[i]); for (int j = 0; j < n; j++) A[i, j] = b[j]; }
+      if (!A.Invert(1e-14)) return null;
+      var nc = new NurbsCurve(3, false, p + 1, n);
+      for (int i = 0; i < n; i++)
+      {
+        double x = 0, y = 0, z = 0;
+        for (int j = 0; j < n; j++) { x += A[i, j] * q[j].X; y += A[i, j] * q[j].Y; z += A[i, j] * q[j].Z; }
+        nc.Points.SetPoint(i, new Point3d(x, y, z));
+      }
+      for (int i = 0; i < nc.Knots.Count; i++) nc.Knots[i] = U[i + 1];
+      return nc;
+    }
+    static double[] Basis(double[] U, int p, int n, double t)
+    {
+      var N = new double[n];
+      if (t >= U[n]) { N[n - 1] = 1; return N; }
+      int span = p;
+      while (span < n - 1 && t >= U[span + 1]) span++;
+      var left = new double[p + 1]; var right = new double[p + 1]; var b = new double[p + 1];
+      b[0] = 1;
+      for (int j = 1; j <= p; j++)
+      {
+        left[j] = t - U[span + 1 - j]; right[j] = U[span + j] - t;
+        double saved = 0;
+        for (int r = 0; r < j; r++) { double tmp = b[r] / (right[r + 1] + left[j - r]); b[r] = saved + right[r + 1] * tmp; saved = left[j - r] * tmp; }
+        b[j] = saved;
+      }
+      for (int j = 0; j <= p; j++) N[span - p + j] = b[j];
+      return N;
+    }
+    /// <summary>A polyline through points sampled so that no segment is longer than maximumLength (when above zero).</summary>
+    public PolylineCurve ToPolyline(double tolerance, double angleTolerance, double minimumLength, double maximumLength)
+    {
+      if (TryGetPolyline(out Polyline pl)) return new PolylineCurve(pl);
+      int count = Samples;
+      if (maximumLength > 0) count = Math.Max(count, (int)Math.Ceiling(GetLength() / maximumLength));
+      return new PolylineCurve(Sample(count));
+    }
+    /// <summary>The parameter interval of the span.</summary>
+    public Interval SpanDomain(int spanIndex)
+    {
+      var d = Domain; int n = Math.Max(1, SpanCount);
+      if (spanIndex < 0 || spanIndex >= n) return Interval.Unset;
+      return new Interval(d.ParameterAt((double)spanIndex / n), d.ParameterAt((double)(spanIndex + 1) / n));
+    }
+    /// <summary>Simplification is not modelled: null, the answer for a curve that cannot be simplified.</summary>
+    public Curve Simplify(CurveSimplifyOptions options, double distanceTolerance, double angleToleranceRadians) { return null; }
     public virtual NurbsCurve ToNurbsCurve() { return NurbsCurve.CreateFromPoints(Sample(64), 1); }
     public virtual Curve Trim(double t0, double t1) { return null; }
     public Curve Trim(Interval domain) { return Trim(domain.T0, domain.T1); }

@@ -39,5 +39,20 @@ namespace Rhino.Geometry
       return new Line(p0, p1);
     }
     public Brep ToBrep(bool capBottom, bool capTop) { return null; }
+    public bool Transform(Transform xform)
+    {
+      var c = m_circle;
+      var onCircle = xform * c.PointAt(0);
+      var p = c.Plane;
+      var top = xform * (p.Origin + p.ZAxis * m_h1);
+      var bottom = xform * (p.Origin + p.ZAxis * m_h0);
+      if (!p.Transform(xform)) return false;
+      c.Plane = p;
+      c.Radius = p.Origin.DistanceTo(onCircle);
+      m_circle = c;
+      m_h0 = (bottom - p.Origin) * p.ZAxis;
+      m_h1 = (top - p.Origin) * p.ZAxis;
+      return true;
+    }
   }
 }

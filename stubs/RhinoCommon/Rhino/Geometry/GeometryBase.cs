@@ -52,6 +52,14 @@ namespace Rhino.Geometry
       return copy;
     }
 
+    public GeometryBase DuplicateShallow() { return DuplicateShallowCopy(); }
+    /// <summary>True when both are the same kind of geometry with the same defining points.</summary>
+    public static bool GeometryEquals(GeometryBase first, GeometryBase second)
+    {
+      if (ReferenceEquals(first, second)) return true;
+      if (first == null || second == null || first.GetType() != second.GetType()) return false;
+      return System.Linq.Enumerable.SequenceEqual(first.DefiningPoints(), second.DefiningPoints());
+    }
     public virtual bool HasBrepForm => false;
     public bool IsDeformable => true;
     public bool MakeDeformable() { return true; }

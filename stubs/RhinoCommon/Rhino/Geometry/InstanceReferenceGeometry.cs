@@ -14,10 +14,11 @@ namespace Rhino.Geometry
     public Transform Xform { get; private set; }
 
     internal override void ApplyTransform(Transform xform) { Xform = xform * Xform; }
-    /// <summary>The definition's geometry, placed, when the active document has the definition.</summary>
+    /// <summary>The definition's geometry, placed, from the open document that has the definition.</summary>
     internal override IEnumerable<Point3d> DefiningPoints()
     {
-      var idef = RhinoDoc.ActiveDoc?.InstanceDefinitions.FindId(ParentIdefId);
+      DocObjects.InstanceDefinition idef = null;
+      foreach (var doc in RhinoDoc.OpenDocuments(true)) { idef = doc.InstanceDefinitions.FindId(ParentIdefId); if (idef != null) break; }
       if (idef == null) yield break;
       foreach (var obj in idef.GetObjects())
       {

@@ -14,6 +14,7 @@ namespace Rhino.Geometry
     internal List<Vector3f> m_normals = new List<Vector3f>();
     internal List<Vector3f> m_face_normals = new List<Vector3f>();
     internal List<System.Drawing.Color> m_colors = new List<System.Drawing.Color>();
+    internal List<Point2f> m_tcs = new List<Point2f>();
 
     public Mesh() { }
     public override DocObjects.ObjectType ObjectType => DocObjects.ObjectType.Mesh;
@@ -24,6 +25,7 @@ namespace Rhino.Geometry
     public Collections.MeshVertexNormalList Normals => new Collections.MeshVertexNormalList(this);
     public Collections.MeshFaceNormalList FaceNormals => new Collections.MeshFaceNormalList(this);
     public Collections.MeshVertexColorList VertexColors => new Collections.MeshVertexColorList(this);
+    public Collections.MeshTextureCoordinateList TextureCoordinates => new Collections.MeshTextureCoordinateList(this);
     public Collections.MeshTopologyEdgeList TopologyEdges => new Collections.MeshTopologyEdgeList(this);
 
     /// <summary>Closed when every edge (by vertex position) is shared by exactly two faces.</summary>
@@ -90,6 +92,7 @@ namespace Rhino.Geometry
       m_vertices = new List<Point3d>(other.m_vertices); m_faces = new List<MeshFace>(other.m_faces);
       m_normals = new List<Vector3f>(other.m_normals); m_face_normals = new List<Vector3f>(other.m_face_normals);
       m_colors = new List<System.Drawing.Color>(other.m_colors);
+      m_tcs = new List<Point2f>(other.m_tcs);
     }
 
     public void Append(Mesh other)
@@ -278,5 +281,35 @@ namespace Rhino.Geometry
       return list.ToArray();
     }
     public static Mesh[] CreateFromBrep(Brep brep) { return CreateFromBrep(brep, null); }
+    /// <summary>The control net of a subdivision object.</summary>
+    /// <summary>The limit surface of a subdivision object is not evaluated: null.</summary>
+    public static Mesh CreateFromSubD(SubD subd) { return null; }
+    public static Mesh CreateFromSubD(SubD subd, int displayDensity) { return null; }
+    /// <summary>A grid of quads sampled over the surface's domain.</summary>
+    public static Mesh CreateFromSurface(Surface surface) { return CreateFromSurface(surface, null); }
+    public static Mesh CreateFromSurface(Surface surface, MeshingParameters meshingParameters)
+    {
+      if (surface == null) return null;
+      var brep = surface.ToBrep();
+      if (brep != null) { var parts = CreateFromBrep(brep, meshingParameters); if (parts != null && parts.Length == 1) return parts[0]; }
+      const int n = 16;
+      var du = surface.Domain(0); var dv = surface.Domain(1);
+      var m = new Mesh();
+      for (int j = 0; j <= n; j++)
+        for (int i = 0; i <= n; i++)
+        {
+          m.m_vertices.Add(surface.PointAt(du.ParameterAt((double)i / n), dv.ParameterAt((double)j / n)));
+          m.m_tcs.Add(new Point2f((double)i / n, (double)j / n));
+        }
+      for (int j = 0; j < n; j++)
+        for (int i = 0; i < n; i++)
+        {
+          int a = j * (n + 1) + i;
+          m.Faces.AddFace(a, a + 1, a + n + 2, a + n + 1);
+        }
+      m.Normals.ComputeNormals();
+      return m;
+    }
+    public static Mesh CreateFromSubDControlNet(SubD subd) { return subd?.m_net == null ? null : (Mesh)subd.m_net.Duplicate(); }
   }
 }

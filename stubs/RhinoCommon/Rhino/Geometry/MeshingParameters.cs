@@ -1,9 +1,19 @@
 // Stand-in for the host's meshing settings: plain values.
 namespace Rhino.Geometry
 {
-  public class MeshingParameters
+  public class MeshingParameters : System.IDisposable
   {
     public MeshingParameters() { }
+    public MeshingParameters(MeshingParameters source) { if (source != null) foreach (var k in s_keys) GetType().GetProperty(k).SetValue(this, GetType().GetProperty(k).GetValue(source)); }
+    public static bool operator ==(MeshingParameters a, MeshingParameters b)
+    {
+      if (ReferenceEquals(a, b)) return true;
+      if (a is null || b is null) return false;
+      return a.ToEncodedString() == b.ToEncodedString();
+    }
+    public static bool operator !=(MeshingParameters a, MeshingParameters b) { return !(a == b); }
+    public override bool Equals(object obj) { return obj is MeshingParameters m && this == m; }
+    public override int GetHashCode() { return ToEncodedString().GetHashCode(); }
     public MeshingParameters(double density) { GridAmplification = density; }
     public MeshingParameters(double density, double minimumEdgeLength) { GridAmplification = density; MinimumEdgeLength = minimumEdgeLength; }
     public static MeshingParameters Default => new MeshingParameters();
@@ -26,5 +36,38 @@ namespace Rhino.Geometry
     public bool ComputeCurvature { get; set; }
     public bool ClosedObjectPostProcess { get; set; }
     public bool DoublePrecision { get; set; }
+    public bool RefineGrid { get; set; } = true;
+    public double GridAspectRatio { get; set; } = 6.0;
+    public double MinimumTolerance { get; set; }
+    public MeshingParameterTextureRange TextureRange { get; set; } = MeshingParameterTextureRange.PackedScaledNormalized;
+    public static MeshingParameters Coarse => new MeshingParameters { GridAmplification = 0.0, GridMinCount = 16, RefineGrid = false, SimplePlanes = true };
+    public void Dispose() { }
+
+    static readonly string[] s_keys = { "GridAmplification", "MinimumEdgeLength", "MaximumEdgeLength", "Tolerance", "RelativeTolerance", "GridAngle", "RefineAngle",
+      "GridMinCount", "GridMaxCount", "SimplePlanes", "JaggedSeams", "Refine", "ComputeCurvature", "ClosedObjectPostProcess", "DoublePrecision", "RefineGrid", "GridAspectRatio", "MinimumTolerance", "TextureRange" };
+    /// <summary>The settings as "name=value;" pairs.</summary>
+    public string ToEncodedString()
+    {
+      var sb = new System.Text.StringBuilder();
+      foreach (var k in s_keys)
+        sb.Append(k).Append('=').Append(System.Convert.ToString(GetType().GetProperty(k).GetValue(this), System.Globalization.CultureInfo.InvariantCulture)).Append(';');
+      return sb.ToString();
+    }
+    public static MeshingParameters FromEncodedString(string value)
+    {
+      if (string.IsNullOrEmpty(value)) return null;
+      var mp = new MeshingParameters();
+      foreach (var pair in value.Split(new[] { ';' }, System.StringSplitOptions.RemoveEmptyEntries))
+      {
+        int eq = pair.IndexOf('=');
+        if (eq < 0) return null;
+        var prop = typeof(MeshingParameters).GetProperty(pair.Substring(0, eq));
+        if (prop == null || !prop.CanWrite) return null;
+        var text = pair.Substring(eq + 1);
+        object v = prop.PropertyType.IsEnum ? System.Enum.Parse(prop.PropertyType, text) : System.Convert.ChangeType(text, prop.PropertyType, System.Globalization.CultureInfo.InvariantCulture);
+        prop.SetValue(mp, v);
+      }
+      return mp;
+    }
   }
 }

@@ -104,6 +104,15 @@ namespace Rhino.Geometry
     public override string ToString() { return string.Format("Origin={0} XAxis={1}, YAxis={2}, ZAxis={3}", m_origin, m_x, m_y, m_z); }
 
     /// <summary>Least-squares plane through points (principal axes of their scatter).</summary>
+    public static PlaneFitResult FitPlaneToPoints(System.Collections.Generic.IEnumerable<Point3d> points, out Plane plane, out double maximumDeviation)
+    {
+      var list = new System.Collections.Generic.List<Point3d>(points);
+      var rc = FitPlaneToPoints(list, out plane);
+      maximumDeviation = 0;
+      if (rc != PlaneFitResult.Failure)
+        foreach (var p in list) maximumDeviation = Math.Max(maximumDeviation, Math.Abs(plane.DistanceTo(p)));
+      return rc;
+    }
     public static PlaneFitResult FitPlaneToPoints(System.Collections.Generic.IEnumerable<Point3d> points, out Plane plane)
     {
       var list = new System.Collections.Generic.List<Point3d>(points);

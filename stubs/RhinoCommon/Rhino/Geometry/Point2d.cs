@@ -20,7 +20,8 @@ namespace Rhino.Geometry
     public static bool operator !=(Point2d a, Point2d b) { return !(a == b); }
     public bool Equals(Point2d other) { return this == other; }
     public override bool Equals(object obj) { return obj is Point2d p && this == p; }
-    public override int GetHashCode() { return X.GetHashCode() ^ (Y.GetHashCode() * 397); }
+    public bool EpsilonEquals(Point2d other, double epsilon) { return RhinoMath.EpsilonEquals(X, other.X, epsilon) && RhinoMath.EpsilonEquals(Y, other.Y, epsilon); }
+        public override int GetHashCode() { return X.GetHashCode() ^ (Y.GetHashCode() * 397); }
     public override string ToString() { return string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0},{1}", X, Y); }
   }
 }

@@ -101,6 +101,13 @@ namespace Rhino.Geometry
     public Color[] GetColors() { return m_colors.ToArray(); }
     public Point3d PointAt(int index) { return m_points[index]; }
     public int ClosestPoint(Point3d testPoint) { return Rhino.Collections.Point3dList.ClosestIndexInList(m_points, testPoint); }
+    public PointCloud GetRandomSubsample(uint numberOfPoints, System.Threading.CancellationToken cancelToken, IProgress<double> progress)
+    {
+      cancelToken.ThrowIfCancellationRequested();
+      var pc = GetRandomSubsample(numberOfPoints);
+      progress?.Report(1.0);
+      return pc;
+    }
     public PointCloud GetRandomSubsample(uint numberOfPoints)
     {
       var rnd = new Random(1);

@@ -13,6 +13,19 @@ namespace Rhino.Geometry
     public int SegmentCount => m_segments.Count;
     public Curve SegmentCurve(int index) { return m_segments[index]; }
     public override Interval Domain { get { return new Interval(0, m_segments.Count); } set { } }
+    /// <summary>Puts the segments of nested poly curves in place of them; true when there was nesting.</summary>
+    public bool RemoveNesting()
+    {
+      bool nested = false;
+      var flat = new List<Curve>();
+      foreach (var s in m_segments)
+      {
+        if (s is PolyCurve pc) { nested = true; pc.RemoveNesting(); for (int i = 0; i < pc.SegmentCount; i++) flat.Add(pc.SegmentCurve(i)); }
+        else flat.Add(s);
+      }
+      m_segments = flat;
+      return nested;
+    }
     public bool Append(Curve curve) { if (curve == null) return false; m_segments.Add(curve.DuplicateCurve()); return true; }
     public bool Append(Line line) { return Append(new LineCurve(line)); }
     public bool Append(Arc arc) { return Append(new ArcCurve(arc)); }

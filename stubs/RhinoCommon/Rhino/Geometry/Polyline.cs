@@ -81,6 +81,28 @@ namespace Rhino.Geometry
     {
       for (int i = 0; i < Count; i++) this[i] = xform * this[i];
     }
+    /// <summary>Moves each inner vertex the amount towards the midpoint of its neighbours (ends stay unless closed).</summary>
+    public bool Smooth(double amount)
+    {
+      if (Count < 3) return false;
+      bool closed = IsClosed;
+      var old = new List<Point3d>(this);
+      int last = closed ? Count - 1 : Count - 1;
+      for (int i = 0; i < Count; i++)
+      {
+        Point3d prev, next;
+        if (i == 0 || i == Count - 1)
+        {
+          if (!closed) continue;
+          prev = old[Count - 2]; next = old[1];
+        }
+        else { prev = old[i - 1]; next = old[i + 1]; }
+        var mid = 0.5 * (prev + next);
+        var p = old[i];
+        this[i] = new Point3d(p.X + amount * (mid.X - p.X), p.Y + amount * (mid.Y - p.Y), p.Z + amount * (mid.Z - p.Z));
+      }
+      return true;
+    }
     public PolylineCurve ToPolylineCurve() { return new PolylineCurve(this); }
     public NurbsCurve ToNurbsCurve() { return NurbsCurve.CreateFromPolyline(this); }
     public Polyline Duplicate() { return new Polyline(this); }

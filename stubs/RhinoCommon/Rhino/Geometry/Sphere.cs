@@ -36,6 +36,14 @@ namespace Rhino.Geometry
       double cl = Math.Cos(latitudeRadians);
       return m_plane.XAxis * (cl * Math.Cos(longitudeRadians)) + m_plane.YAxis * (cl * Math.Sin(longitudeRadians)) + m_plane.ZAxis * Math.Sin(latitudeRadians);
     }
+    public bool ClosestParameter(Point3d testPoint, out double longitudeRadians, out double latitudeRadians)
+    {
+      var v = testPoint - Center;
+      double x = v * m_plane.XAxis, y = v * m_plane.YAxis, z = v * m_plane.ZAxis;
+      longitudeRadians = Math.Atan2(y, x); if (longitudeRadians < 0) longitudeRadians += 2 * Math.PI;
+      latitudeRadians = Math.Atan2(z, Math.Sqrt(x * x + y * y));
+      return v.Length > 0;
+    }
     public Point3d ClosestPoint(Point3d testPoint)
     {
       var v = testPoint - Center;

@@ -153,6 +153,111 @@ namespace Rhino.Geometry
       return t;
     }
 
+    /// <summary>Mapping primitive placement: scale by the size, rotate about X, Y then Z (radians), then move by the offset.</summary>
+    public static Transform TextureMapping(Vector3d offset, Vector3d size, Vector3d rotation)
+    {
+      var s = Scale(Plane.WorldXY, size.X, size.Y, size.Z);
+      var rx = Rotation(rotation.X, Vector3d.XAxis, Point3d.Origin);
+      var ry = Rotation(rotation.Y, Vector3d.YAxis, Point3d.Origin);
+      var rz = Rotation(rotation.Z, Vector3d.ZAxis, Point3d.Origin);
+      return Translation(offset) * rz * ry * rx * s;
+    }
+    /// <summary>True when the linear part is a rotation times one scale (a similarity).</summary>
+    public bool IsUniformlyScaled()
+    {
+      var c0 = new Vector3d(M00, M10, M20); var c1 = new Vector3d(M01, M11, M21); var c2 = new Vector3d(M02, M12, M22);
+      double l0 = c0.Length, l1 = c1.Length, l2 = c2.Length;
+      double tol = RhinoMath.SqrtEpsilon * Math.Max(1.0, Math.Max(l0, Math.Max(l1, l2)));
+      if (M30 != 0 || M31 != 0 || M32 != 0 || l0 <= tol) return false;
+      return Math.Abs(l0 - l1) <= tol && Math.Abs(l0 - l2) <= tol && Math.Abs(c0 * c1) <= tol * l0 && Math.Abs(c0 * c2) <= tol * l0 && Math.Abs(c1 * c2) <= tol * l0;
+    }
+
+    /// <summary>
+    /// Splits an affine transform into a translation and a linear part L = R * Q * D * Q^T, with R a
+    /// proper rotation, Q orthogonal and D diagonal (the polar decomposition of L, then the
+    /// eigen-decomposition of its symmetric part).
+    /// </summary>
+    public bool DecomposeAffine(out Vector3d translation, out Transform rotation, out Transform orthogonal, out Vector3d diagonal)
+    {
+      translation = new Vector3d(M03, M13, M23);
+      rotation = Identity; orthogonal = Identity; diagonal = Vector3d.Zero;
+      if (M30 != 0 || M31 != 0 || M32 != 0 || M33 == 0) return false;
+      var L = new double[3, 3] { { M00, M01, M02 }, { M10, M11, M12 }, { M20, M21, M22 } };
+      double det = Det3(M00, M01, M02, M10, M11, M12, M20, M21, M22);
+      if (Math.Abs(det) < 1e-30) return false;
+      // polar decomposition of L (or -L when it mirrors, so that R is a proper rotation)
+      double sign = det < 0 ? -1 : 1;
+      var R = new double[3, 3];
+      for (int i = 0; i < 3; i++) for (int j = 0; j < 3; j++) R[i, j] = sign * L[i, j];
+      for (int it = 0; it < 100; it++)
+      {
+        var inv = Inverse3(R);
+        if (inv == null) return false;
+        double change = 0;
+        var next = new double[3, 3];
+        for (int i = 0; i < 3; i++) for (int j = 0; j < 3; j++) { next[i, j] = 0.5 * (R[i, j] + inv[j, i]); change += Math.Abs(next[i, j] - R[i, j]); }
+        R = next;
+        if (change < 1e-15) break;
+      }
+      // S = R^T L, symmetric
+      var S = new double[3, 3];
+      for (int i = 0; i < 3; i++) for (int j = 0; j < 3; j++) { double v = 0; for (int k = 0; k < 3; k++) v += R[k, i] * L[k, j]; S[i, j] = v; }
+      var Q = new double[3, 3] { { 1, 0, 0 }, { 0, 1, 0 }, { 0, 0, 1 } };
+      for (int sweep = 0; sweep < 50; sweep++)
+      {
+        double off = Math.Abs(S[0, 1]) + Math.Abs(S[0, 2]) + Math.Abs(S[1, 2]);
+        if (off < 1e-15) break;
+        for (int p = 0; p < 2; p++)
+          for (int q = p + 1; q < 3; q++)
+          {
+            if (Math.Abs(S[p, q]) < 1e-300) continue;
+            double theta = 0.5 * Math.Atan2(2 * S[p, q], S[q, q] - S[p, p]);
+            double c = Math.Cos(theta), sn = Math.Sin(theta);
+            for (int k = 0; k < 3; k++) { double a = S[k, p], b = S[k, q]; S[k, p] = c * a - sn * b; S[k, q] = sn * a + c * b; }
+            for (int k = 0; k < 3; k++) { double a = S[p, k], b = S[q, k]; S[p, k] = c * a - sn * b; S[q, k] = sn * a + c * b; }
+            for (int k = 0; k < 3; k++) { double a = Q[k, p], b = Q[k, q]; Q[k, p] = c * a - sn * b; Q[k, q] = sn * a + c * b; }
+          }
+      }
+      diagonal = new Vector3d(S[0, 0], S[1, 1], S[2, 2]);
+      for (int i = 0; i < 3; i++) for (int j = 0; j < 3; j++) { rotation[i, j] = R[i, j]; orthogonal[i, j] = Q[i, j]; }
+      return true;
+    }
+
+    static double[,] Inverse3(double[,] m)
+    {
+      double det = Det3(m[0, 0], m[0, 1], m[0, 2], m[1, 0], m[1, 1], m[1, 2], m[2, 0], m[2, 1], m[2, 2]);
+      if (Math.Abs(det) < 1e-300) return null;
+      var r = new double[3, 3];
+      r[0, 0] = (m[1, 1] * m[2, 2] - m[1, 2] * m[2, 1]) / det; r[0, 1] = (m[0, 2] * m[2, 1] - m[0, 1] * m[2, 2]) / det; r[0, 2] = (m[0, 1] * m[1, 2] - m[0, 2] * m[1, 1]) / det;
+      r[1, 0] = (m[1, 2] * m[2, 0] - m[1, 0] * m[2, 2]) / det; r[1, 1] = (m[0, 0] * m[2, 2] - m[0, 2] * m[2, 0]) / det; r[1, 2] = (m[0, 2] * m[1, 0] - m[0, 0] * m[1, 2]) / det;
+      r[2, 0] = (m[1, 0] * m[2, 1] - m[1, 1] * m[2, 0]) / det; r[2, 1] = (m[0, 1] * m[2, 0] - m[0, 0] * m[2, 1]) / det; r[2, 2] = (m[0, 0] * m[1, 1] - m[0, 1] * m[1, 0]) / det;
+      return r;
+    }
+
+    /// <summary>Projects onto the plane along the direction.</summary>
+    public static Transform ProjectAlong(Plane plane, Vector3d direction)
+    {
+      var n = plane.ZAxis;
+      double dn = direction * n;
+      if (Math.Abs(dn) <= RhinoMath.ZeroTolerance) return Unset;
+      var t = Identity;
+      // p' = p - direction * ((p - o) . n) / (direction . n)
+      double d = -(plane.Origin.X * n.X + plane.Origin.Y * n.Y + plane.Origin.Z * n.Z);
+      double[] dv = { direction.X, direction.Y, direction.Z }, nv = { n.X, n.Y, n.Z };
+      for (int r = 0; r < 3; r++)
+      {
+        for (int c = 0; c < 3; c++) t[r, c] = (r == c ? 1.0 : 0.0) - dv[r] * nv[c] / dn;
+        t[r, 3] = -dv[r] * d / dn;
+      }
+      return t;
+    }
+    /// <summary>The 16 values, row after row (rowDominant) or column after column.</summary>
+    public double[] ToDoubleArray(bool rowDominant)
+    {
+      var a = new double[16];
+      for (int r = 0; r < 4; r++) for (int c = 0; c < 4; c++) a[rowDominant ? r * 4 + c : c * 4 + r] = this[r, c];
+      return a;
+    }
     public static Transform Translation(Vector3d motion)
     {
       var t = Identity;

@@ -256,6 +256,37 @@ namespace Rhino.Input
       countX = ox.CurrentValue; countY = oy.CurrentValue;
       return Result.Success;
     }
+    /// <summary>The rectangle with counts and a Corners toggle.</summary>
+    public static Result GetRectangleWithCounts(int minimumCountX, ref int countX, int minimumCountY, ref int countY, ref bool corners, ref Point3d[] rectangle)
+    {
+      var ox = new OptionInteger(countX, minimumCountX, int.MaxValue);
+      var oy = new OptionInteger(countY, minimumCountY, int.MaxValue);
+      var oc = new OptionToggle(corners, "No", "Yes");
+      var gp = new GetPoint();
+      Point3d a;
+      for (; ; )
+      {
+        gp.ClearCommandOptions();
+        gp.SetCommandPrompt("First corner of rectangle");
+        gp.AddOptionInteger("XNumber", ref ox);
+        gp.AddOptionInteger("YNumber", ref oy);
+        gp.AddOptionToggle("Corners", ref oc);
+        var r = gp.Get();
+        if (r == GetResult.Option) continue;
+        if (r != GetResult.Point) return gp.CommandResult();
+        a = gp.Point();
+        break;
+      }
+      var g2 = new GetPoint();
+      g2.SetCommandPrompt("Other corner");
+      g2.SetBasePoint(a, true);
+      if (g2.Get() != GetResult.Point) return g2.CommandResult();
+      var c = RectangleCorners(a, g2.Point());
+      if (c == null) return Result.Failure;
+      rectangle = c;
+      countX = ox.CurrentValue; countY = oy.CurrentValue; corners = oc.CurrentValue;
+      return Result.Success;
+    }
     /// <summary>Base rectangle, then a height (a number, or a point above the base); corners as a bounding box's.</summary>
     public static Result GetBoxWithCounts(int minimumCountX, ref int countX, int minimumCountY, ref int countY, int minimumCountZ, ref int countZ, out Point3d[] corners)
     {

@@ -36,6 +36,39 @@ namespace Rhino.PlugIns
     public PersistentSettings CommandSettings(string englishCommandName) { return Settings.AddChild(englishCommandName); }
 
     protected virtual LoadReturnCode OnLoad(ref string errorMessage) { return LoadReturnCode.Success; }
+
+    /// <summary>Called by the host before it registers the plug-in's commands.</summary>
+    protected virtual void CreateCommands() { }
+    internal void RunCreateCommands() { CreateCommands(); }
+    protected virtual void OptionsDialogPages(List<UI.OptionsDialogPage> pages) { }
+    protected virtual void DocumentPropertiesDialogPages(RhinoDoc doc, List<UI.OptionsDialogPage> pages) { }
+    protected virtual void ObjectPropertiesPages(UI.ObjectPropertiesPageCollection collection) { }
+    protected virtual bool ShouldCallWriteDocument(FileIO.FileWriteOptions options) { return false; }
+    protected virtual void WriteDocument(RhinoDoc doc, FileIO.BinaryArchiveWriter archive, FileIO.FileWriteOptions options) { }
+    protected virtual void ReadDocument(RhinoDoc doc, FileIO.BinaryArchiveReader archive, FileIO.FileReadOptions options) { }
+
+    /// <summary>The pages the plug-in adds to the Options dialog.</summary>
+    public List<UI.OptionsDialogPage> GetOptionsDialogPages() { var pages = new List<UI.OptionsDialogPage>(); OptionsDialogPages(pages); return pages; }
+    /// <summary>The pages the plug-in adds to a document's Properties dialog.</summary>
+    public List<UI.OptionsDialogPage> GetDocumentPropertiesDialogPages(RhinoDoc doc) { var pages = new List<UI.OptionsDialogPage>(); DocumentPropertiesDialogPages(doc, pages); return pages; }
+    /// <summary>The pages the plug-in adds to the Properties panel.</summary>
+    public List<UI.ObjectPropertiesPage> GetObjectPropertiesPages() { var c = new UI.ObjectPropertiesPageCollection(); ObjectPropertiesPages(c); return c.m_pages; }
+    /// <summary>The plug-in's document data as the host would save it with the file, or null when it has none.</summary>
+    public byte[] SaveDocumentData(RhinoDoc doc, FileIO.FileWriteOptions options)
+    {
+      if (!ShouldCallWriteDocument(options)) return null;
+      using (var stream = new System.IO.MemoryStream())
+      {
+        WriteDocument(doc, new FileIO.BinaryArchiveWriter(stream), options);
+        return stream.ToArray();
+      }
+    }
+    /// <summary>Reads the plug-in's document data back, as the host does when it opens a file.</summary>
+    public void LoadDocumentData(RhinoDoc doc, byte[] data, FileIO.FileReadOptions options)
+    {
+      using (var stream = new System.IO.MemoryStream(data))
+        ReadDocument(doc, new FileIO.BinaryArchiveReader(stream), options ?? new FileIO.FileReadOptions());
+    }
     protected virtual void OnShutdown() { }
 
     public static PlugIn Find(Guid pluginId)

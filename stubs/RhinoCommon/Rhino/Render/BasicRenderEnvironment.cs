@@ -5,8 +5,9 @@ namespace Rhino.Render
 {
   sealed class BasicRenderEnvironment : RenderEnvironment
   {
-    public override Guid TypeId => new Guid("ba51ce00-ba51-ce00-ba51-ce00ba51ce01");
+    internal Guid m_type_id = ContentUuids.BasicEnvironmentType;
+    public override Guid TypeId => m_type_id;
     public override string TypeName => "Basic Environment";
-    internal override RenderContent CreateEmpty() { return new BasicRenderEnvironment(); }
+    internal override RenderContent CreateEmpty() { return new BasicRenderEnvironment { m_type_id = m_type_id }; }
   }
 }

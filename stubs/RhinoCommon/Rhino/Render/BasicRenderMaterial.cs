@@ -5,8 +5,9 @@ namespace Rhino.Render
 {
   sealed class BasicRenderMaterial : RenderMaterial
   {
-    public override Guid TypeId => PlasticMaterialGuid;
+    internal Guid m_type_id = ContentUuids.BasicMaterialType;
+    public override Guid TypeId => m_type_id;
     public override string TypeName => "Custom";
-    internal override RenderContent CreateEmpty() { return new BasicRenderMaterial(); }
+    internal override RenderContent CreateEmpty() { return new BasicRenderMaterial { m_type_id = m_type_id }; }
   }
 }

@@ -5,8 +5,9 @@ namespace Rhino.Render
 {
   sealed class BasicRenderTexture : RenderTexture
   {
-    public override Guid TypeId => new Guid("57e0ed08-1907-4529-b01b-0c4a441a0e47");
+    internal Guid m_type_id = ContentUuids.BitmapTextureType;
+    public override Guid TypeId => m_type_id;
     public override string TypeName => "Bitmap Texture";
-    internal override RenderContent CreateEmpty() { return new BasicRenderTexture(); }
+    internal override RenderContent CreateEmpty() { return new BasicRenderTexture { m_type_id = m_type_id }; }
   }
 }

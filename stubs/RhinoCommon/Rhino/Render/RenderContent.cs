@@ -118,6 +118,22 @@ namespace Rhino.Render
 
     /// <summary>The content as XML: kind, type, name, notes, tags, fields and children.</summary>
     public string Xml => ToXml().ToString();
+    /// <summary>A CRC-32 of the content's XML: equal for contents with the same settings.</summary>
+    public uint RenderHash
+    {
+      get
+      {
+        var e = ToXml();
+        e.SetAttributeValue("instance-id", null);
+        uint crc = 0xFFFFFFFFu;
+        foreach (var b in System.Text.Encoding.UTF8.GetBytes(e.ToString()))
+        {
+          crc ^= b;
+          for (int k = 0; k < 8; k++) crc = (crc & 1) != 0 ? (crc >> 1) ^ 0xEDB88320u : crc >> 1;
+        }
+        return ~crc;
+      }
+    }
     XElement ToXml()
     {
       var e = new XElement(Kind, new XAttribute("type-id", TypeId), new XAttribute("instance-id", Id), new XAttribute("name", Name ?? ""),
@@ -187,6 +203,15 @@ namespace Rhino.Render
         if (child != null) { slot.Child = FromXml(child); if (slot.Child != null) slot.Child.Parent = c; }
       }
       return c;
+    }
+    static readonly System.Collections.Generic.List<Type> s_registered_types = new System.Collections.Generic.List<Type>();
+    /// <summary>Registers the plug-in's render content classes; the types registered.</summary>
+    public static Type[] RegisterContent(PlugIns.PlugIn plugin)
+    {
+      if (plugin == null) return new Type[0];
+      var types = System.Linq.Enumerable.ToArray(System.Linq.Enumerable.Where(plugin.Assembly.GetExportedTypes(), t => !t.IsAbstract && typeof(RenderContent).IsAssignableFrom(t)));
+      foreach (var t in types) if (!s_registered_types.Contains(t)) s_registered_types.Add(t);
+      return types;
     }
     public static RenderContent FromXml(string xml) { return FromXml(xml, null); }
     public static RenderContent FromXml(string xml, RhinoDoc doc)

@@ -7,7 +7,7 @@ namespace Rhino.Render
 {
   public abstract class RenderMaterial : RenderContent
   {
-    public static Guid PlasticMaterialGuid => new Guid("ba51ce00-ba51-ce00-ba51-ce00ba51ce00");
+    public static Guid PlasticMaterialGuid => new Guid("b2a9c4e1-3f6d-4a8b-9c0e-1d2f3a4b5c6d");
     public static Guid PlasterMaterialGuid => new Guid("a9af31a5-4bea-4a4c-a1d5-b9b5a0b1a7f3");
     public static Guid PictureMaterialGuid => new Guid("5a8d7b9b-cdc9-49de-8c16-2ef64fb097ab");
     public static Guid PaintMaterialGuid => new Guid("6c203b60-1e8e-4b9a-b3f1-9ae8e1e9c0a3");

@@ -13,6 +13,15 @@ namespace Rhino.Render
     SurfaceMappingPrimitive = 7,
     BrepMappingPrimitive = 8,
     OcsMapping = 9,
-    FalseColors = 10
+    FalseColors = 10,
+    Surface = SurfaceParameters,
+    Planar = PlaneMapping,
+    Cylinder = CylinderMapping,
+    Sphere = SphereMapping,
+    Box = BoxMapping,
+    CustomMesh = MeshMappingPrimitive,
+    CustomSurface = SurfaceMappingPrimitive,
+    CustomBrep = BrepMappingPrimitive,
+    Ocs = OcsMapping
   }
 }

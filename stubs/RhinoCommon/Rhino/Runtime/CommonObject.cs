@@ -12,6 +12,7 @@ namespace Rhino.Runtime
     public bool Disposed => m_disposed;
     public void Dispose() { Dispose(true); GC.SuppressFinalize(this); }
     protected virtual void Dispose(bool disposing) { m_disposed = true; }
+    public static string EmptyUserString => string.Empty;
     Collections.ArchivableDictionary m_user_dictionary;
     /// <summary>Dictionary of values stored with the object.</summary>
     public Collections.ArchivableDictionary UserDictionary => m_user_dictionary ?? (m_user_dictionary = new Collections.ArchivableDictionary());

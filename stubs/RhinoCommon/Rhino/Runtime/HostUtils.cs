@@ -35,6 +35,12 @@ namespace Rhino.Runtime
       callback(null, args ?? new NamedParametersEventArgs());
       return true;
     }
+    /// <summary>Registers a command made at run time (not a class of its own) with its plug-in.</summary>
+    public static void RegisterDynamicCommand(PlugIns.PlugIn plugin, Commands.Command command)
+    {
+      if (plugin == null || command == null) return;
+      command.PlugIn = plugin;
+    }
     public static void DebugString(string msg) { System.Diagnostics.Debug.WriteLine(msg); }
     public static void DebugString(string format, params object[] args) { System.Diagnostics.Debug.WriteLine(string.Format(format, args)); }
     public static void LogDebugEvent(string message) { System.Diagnostics.Debug.WriteLine(message); }

@@ -8,5 +8,13 @@ namespace Rhino.UI
       var style = (font.Bold ? Eto.Drawing.FontStyle.Bold : Eto.Drawing.FontStyle.None) | (font.Italic ? Eto.Drawing.FontStyle.Italic : Eto.Drawing.FontStyle.None);
       return new Eto.Drawing.Font(font.FontFamily.Name, font.SizeInPoints, style);
     }
+
+    /// <summary>Binds the control's text both ways to a value of the source; answers the control.</summary>
+    public static TControl BindText<TControl, TSource>(this TControl control, TSource source, System.Func<TSource, string> getValue, System.Action<TSource, string> setValue)
+      where TControl : Eto.Forms.TextControl
+    {
+      control.TextBinding.Bind(() => getValue(source), value => setValue(source, value));
+      return control;
+    }
   }
 }

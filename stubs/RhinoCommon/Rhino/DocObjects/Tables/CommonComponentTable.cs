@@ -25,7 +25,8 @@ namespace Rhino.DocObjects.Tables
       if (item == null) return -1;
       if (ModelComponent.ModelComponentTypeRequiresUniqueName(ComponentType))
       {
-        if (!ModelComponent.IsValidComponentName(item.Name)) return -1;
+        bool mayBeUnnamed = ComponentType == ModelComponentType.Material || ComponentType == ModelComponentType.Group;
+        if (string.IsNullOrEmpty(item.Name) ? !mayBeUnnamed : !ModelComponent.IsValidComponentName(item.Name)) return -1;
         if (FindNameInternal(item.Name) != null) return -1;
       }
       if (item.Id == Guid.Empty || m_items.Any(c => c.Id == item.Id)) item.Id = Guid.NewGuid();
@@ -34,6 +35,7 @@ namespace Rhino.DocObjects.Tables
       item.Document = m_doc;
       m_items.Add(item);
       if (m_doc != null) m_doc.Modified = true;
+      OnChanged(0, item.Index, null, item);
       return item.Index;
     }
     internal T FindNameInternal(string name)
@@ -53,8 +55,12 @@ namespace Rhino.DocObjects.Tables
       newSettings.IsDeleted = old.IsDeleted;
       newSettings.Document = m_doc;
       m_items[index] = newSettings;
+      OnChanged(3, index, old, newSettings);
       return true;
     }
+
+    /// <summary>Reports a change: kind 0 added, 1 deleted, 2 undeleted, 3 modified.</summary>
+    internal virtual void OnChanged(int kind, int index, T oldState, T newState) { }
 
     public T FindIndex(int index) { return this[index]; }
     public T FindId(Guid id) { return m_items.FirstOrDefault(c => c.Id == id && !c.IsDeleted); }
@@ -66,6 +72,7 @@ namespace Rhino.DocObjects.Tables
       if (c == null || c.IsDeleted) return false;
       c.DeletedName = c.Name;
       c.IsDeleted = true;
+      OnChanged(1, index, c, c);
       return true;
     }
     public bool Delete(T item) { return item != null && Delete(item.Index, true); }
@@ -75,6 +82,7 @@ namespace Rhino.DocObjects.Tables
       if (c == null || !c.IsDeleted) return false;
       if (FindNameInternal(c.DeletedName ?? c.Name) != null) return false;
       c.IsDeleted = false;
+      OnChanged(2, index, c, c);
       return true;
     }
 

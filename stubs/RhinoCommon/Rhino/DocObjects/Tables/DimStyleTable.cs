@@ -8,6 +8,10 @@ namespace Rhino.DocObjects.Tables
   {
     internal DimStyleTable(RhinoDoc doc) : base(doc) { AddComponent(new DimensionStyle { Name = "Default" }); }
 
+    internal override void OnChanged(int kind, int index, DimensionStyle oldState, DimensionStyle newState)
+    {
+      Document?.RaiseDimStyleTableEvent(new DimStyleTableEventArgs(Document, (DimStyleTableEventType)kind, index, oldState, newState));
+    }
     public override ModelComponentType ComponentType => ModelComponentType.DimStyle;
     public int CurrentIndex { get; private set; }
     public DimensionStyle Current => FindIndex(CurrentIndex);

@@ -19,6 +19,10 @@ namespace Rhino.DocObjects.Tables
       AddComponent(HatchPattern.Defaults.Squares);
     }
 
+    internal override void OnChanged(int kind, int index, HatchPattern oldState, HatchPattern newState)
+    {
+      Document?.RaiseHatchPatternTableEvent(new HatchPatternTableEventArgs(Document, (HatchPatternTableEventType)kind, index, oldState, newState));
+    }
     public override ModelComponentType ComponentType => ModelComponentType.HatchPattern;
     public int CurrentHatchPatternIndex { get; set; }
     public int Add(HatchPattern pattern) { return pattern == null ? -1 : AddComponent(pattern.Duplicate()); }

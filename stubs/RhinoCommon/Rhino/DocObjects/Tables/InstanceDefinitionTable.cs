@@ -10,6 +10,10 @@ namespace Rhino.DocObjects.Tables
   {
     internal InstanceDefinitionTable(RhinoDoc doc) : base(doc) { }
 
+    internal override void OnChanged(int kind, int index, InstanceDefinition oldState, InstanceDefinition newState)
+    {
+      Document?.RaiseInstanceDefinitionTableEvent(new InstanceDefinitionTableEventArgs(Document, (InstanceDefinitionTableEventType)kind, index, oldState, newState));
+    }
     public override ModelComponentType ComponentType => ModelComponentType.InstanceDefinition;
 
     static List<RhinoObject> MakeObjects(RhinoDoc doc, IEnumerable<GeometryBase> geometry, IEnumerable<ObjectAttributes> attributes, Point3d basePoint)

@@ -40,6 +40,7 @@ namespace Rhino.DocObjects.Tables
       if (m_layers.Any(l => l.Id == copy.Id)) copy.Id = Guid.NewGuid();
       copy.Index = m_layers.Count; copy.Document = m_doc;
       m_layers.Add(copy);
+      m_doc.RaiseLayerTableEvent(new LayerTableEventArgs(m_doc, LayerTableEventType.Added, copy.Index, null, copy));
       return copy.Index;
     }
     public int Add(string layerName, Color layerColor) { return Add(new Layer { Name = layerName, Color = layerColor }); }
@@ -79,14 +80,26 @@ namespace Rhino.DocObjects.Tables
       if (layerIndex == CurrentLayerIndex || FindIndex(layerIndex) == null) return false;
       if (m_doc.Objects.Any(o => o.Attributes.LayerIndex == layerIndex)) return false;
       m_layers[layerIndex].IsDeleted = true;
+      m_layers[layerIndex].DeletedName = m_layers[layerIndex].Name;
+      m_doc.RaiseLayerTableEvent(new LayerTableEventArgs(m_doc, LayerTableEventType.Deleted, layerIndex, m_layers[layerIndex], m_layers[layerIndex]));
+      return true;
+    }
+    public bool Undelete(int layerIndex)
+    {
+      var l = FindIndex(layerIndex);
+      if (l == null || !l.IsDeleted) return false;
+      l.IsDeleted = false;
+      m_doc.RaiseLayerTableEvent(new LayerTableEventArgs(m_doc, LayerTableEventType.Undeleted, layerIndex, l, l));
       return true;
     }
     public bool Modify(Layer newSettings, int layerIndex, bool quiet)
     {
       var l = FindIndex(layerIndex);
       if (l == null) return false;
+      var old = l.ShallowCopy();
       l.Name = newSettings.Name; l.Color = newSettings.Color; l.IsVisible = newSettings.IsVisible; l.IsLocked = newSettings.IsLocked;
       l.ParentLayerId = newSettings.ParentLayerId; l.LinetypeIndex = newSettings.LinetypeIndex; l.PlotWeight = newSettings.PlotWeight;
+      m_doc.RaiseLayerTableEvent(new LayerTableEventArgs(m_doc, LayerTableEventType.Modified, layerIndex, old, l));
       return true;
     }
     public IEnumerator<Layer> GetEnumerator() { return m_layers.GetEnumerator(); }

@@ -9,6 +9,10 @@ namespace Rhino.DocObjects.Tables
   {
     internal LinetypeTable(RhinoDoc doc) : base(doc) { }
 
+    internal override void OnChanged(int kind, int index, Linetype oldState, Linetype newState)
+    {
+      Document?.RaiseLinetypeTableEvent(new LinetypeTableEventArgs(Document, (LinetypeTableEventType)kind, index, oldState, newState));
+    }
     public override ModelComponentType ComponentType => ModelComponentType.LinePattern;
     public string ContinuousLinetypeName => "Continuous";
     public int CurrentLinetypeIndex { get; set; } = -1;

@@ -8,6 +8,10 @@ namespace Rhino.DocObjects.Tables
   {
     internal MaterialTable(RhinoDoc doc) : base(doc) { }
 
+    internal override void OnChanged(int kind, int index, Material oldState, Material newState)
+    {
+      Document?.RaiseMaterialTableEvent(new MaterialTableEventArgs(Document, (MaterialTableEventType)kind, index, oldState, newState));
+    }
     public override ModelComponentType ComponentType => ModelComponentType.Material;
     public int CurrentMaterialIndex { get; set; } = -1;
     public int Add() { return AddComponent(new Material()); }

@@ -96,10 +96,51 @@ namespace Rhino.DocObjects.Tables
       if (idef == null || idef.IsDeleted) return Guid.Empty;
       return Add(new InstanceReferenceGeometry(idef.Id, instanceXform), attributes);
     }
+    public Guid AddText(TextEntity text) { return Add(text, null); }
+    public Guid AddText(TextEntity text, ObjectAttributes attributes) { return Add(text, attributes); }
+    /// <summary>A text entity with the text, plane and height of the display text.</summary>
+    public Guid AddText(Display.Text3d text3d, ObjectAttributes attributes)
+    {
+      if (text3d == null) return Guid.Empty;
+      var style = m_doc.DimStyles.Current;
+      var text = TextEntity.Create(text3d.Text, text3d.TextPlane, style, false, 0, 0);
+      text.TextHeight = text3d.Height;
+      return Add(text, attributes);
+    }
+    public Guid AddText(Display.Text3d text3d) { return AddText(text3d, null); }
+    public Guid AddHatch(Hatch hatch) { return Add(hatch, null); }
+    public Guid AddHatch(Hatch hatch, ObjectAttributes attributes) { return Add(hatch, attributes); }
+    public Guid AddExtrusion(Extrusion extrusion) { return Add(extrusion, null); }
+    public Guid AddExtrusion(Extrusion extrusion, ObjectAttributes attributes) { return Add(extrusion, attributes); }
+    public Guid AddCentermark(Centermark centermark, ObjectAttributes attributes) { return Add(centermark, attributes); }
+    public Guid AddLeader(Leader leader, ObjectAttributes attributes) { return Add(leader, attributes); }
+    public Guid AddLinearDimension(LinearDimension dimension, ObjectAttributes attributes) { return Add(dimension, attributes); }
+    public Guid AddAngularDimension(AngularDimension dimension, ObjectAttributes attributes) { return Add(dimension, attributes); }
+    public Guid AddRadialDimension(RadialDimension dimension, ObjectAttributes attributes) { return Add(dimension, attributes); }
+    public Guid AddOrdinateDimension(OrdinateDimension dimension, ObjectAttributes attributes) { return Add(dimension, attributes); }
+    public Guid AddBox(Box box) { return AddBox(box, null); }
+    public Guid AddBox(Box box, ObjectAttributes attributes) { var brep = box.ToBrep(); return brep == null ? Guid.Empty : Add(brep, attributes); }
+    public Guid AddSurface(Surface surface) { return Add(surface, null); }
+    public Guid AddSurface(Surface surface, ObjectAttributes attributes) { return Add(surface, attributes); }
+    /// <summary>A clipping plane that clips the listed viewports (none listed: the active view's viewport).</summary>
+    public Guid AddClippingPlaneSurface(ClippingPlaneSurface clippingPlane, ObjectAttributes attributes, IEnumerable<Guid> clippedViewportIds, bool autoDelete)
+    {
+      if (clippingPlane == null) return Guid.Empty;
+      var copy = (ClippingPlaneSurface)clippingPlane.Duplicate();
+      if (clippedViewportIds != null) foreach (var id in clippedViewportIds) copy.AddClipViewportId(id);
+      else if (m_doc.Views.ActiveView != null && copy.ViewportIds().Length == 0) copy.AddClipViewportId(m_doc.Views.ActiveView.ActiveViewportID);
+      return Add(copy, attributes);
+    }
+    public Guid AddClippingPlane(Plane plane, double uMagnitude, double vMagnitude, IEnumerable<Guid> clippedViewportIds, ObjectAttributes attributes)
+    {
+      return AddClippingPlaneSurface(new ClippingPlaneSurface(plane, new Interval(-uMagnitude, uMagnitude), new Interval(-vMagnitude, vMagnitude)), attributes, clippedViewportIds, false);
+    }
     public Guid AddBrep(Brep brep) { return Add(brep, null); }
     public Guid AddBrep(Brep brep, ObjectAttributes attributes) { return Add(brep, attributes); }
     public Guid AddMesh(Mesh mesh) { return Add(mesh, null); }
     public Guid AddMesh(Mesh mesh, ObjectAttributes attributes) { return Add(mesh, attributes); }
+    public Guid AddSubD(SubD subD) { return Add(subD, null); }
+    public Guid AddSubD(SubD subD, ObjectAttributes attributes) { return Add(subD, attributes); }
     public Guid AddTextDot(TextDot dot) { return Add(dot, null); }
     public Guid AddTextDot(TextDot dot, ObjectAttributes attributes) { return Add(dot, attributes); }
     public Guid AddTextDot(string text, Point3d location) { return Add(new TextDot(text, location), null); }
@@ -184,6 +225,15 @@ namespace Rhino.DocObjects.Tables
       return true;
     }
     public bool Replace(ObjRef objref, GeometryBase geometry) { return objref != null && Replace(objref.ObjectId, geometry); }
+    /// <summary>Commits an object changed in place, or puts another object's geometry in its place.</summary>
+    public bool Replace(ObjRef objref, RhinoObject newObject)
+    {
+      if (objref == null || newObject == null) return false;
+      var old = FindId(objref.ObjectId);
+      if (old == null) return false;
+      if (ReferenceEquals(old, newObject)) { m_doc.Modified = true; m_doc.RaiseReplace(old, old); return true; }
+      return Replace(objref.ObjectId, newObject.Geometry);
+    }
     public bool Replace(ObjRef objref, Point3d point) { return Replace(objref, new Point(point)); }
     public bool Replace(Guid objectId, Point3d point) { return Replace(objectId, new Point(point)); }
     public bool Replace(ObjRef objref, Line line) { return Replace(objref, new LineCurve(line)); }

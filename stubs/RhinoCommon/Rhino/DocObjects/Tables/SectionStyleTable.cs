@@ -5,6 +5,10 @@ namespace Rhino.DocObjects.Tables
   {
     internal SectionStyleTable(RhinoDoc doc) : base(doc) { }
 
+    internal override void OnChanged(int kind, int index, SectionStyle oldState, SectionStyle newState)
+    {
+      Document?.RaiseSectionStyleTableEvent(new SectionStyleTableEventArgs(Document, (SectionStyleTableEventType)kind, index, oldState, newState));
+    }
     public override ModelComponentType ComponentType => ModelComponentType.SectionStyle;
     public int Add(SectionStyle sectionStyle) { return sectionStyle == null ? -1 : AddComponent(sectionStyle.Duplicate()); }
     public int Add(SectionStyle sectionStyle, bool reference) { return Add(sectionStyle); }

@@ -33,7 +33,41 @@ namespace Rhino.DocObjects.Tables
       return m_views.FirstOrDefault(v => string.Equals(v.MainViewport.Name, mainViewportName, StringComparison.OrdinalIgnoreCase));
     }
     public Display.RhinoView Find(Guid mainViewportId) { return m_views.FirstOrDefault(v => v.MainViewport.Id == mainViewportId); }
-    public Display.RhinoView[] GetViewList(bool includeStandardViews, bool includePageViews) { return includeStandardViews ? m_views.ToArray() : new Display.RhinoView[0]; }
+    public Display.RhinoView[] GetViewList(bool includeStandardViews, bool includePageViews)
+    {
+      return m_views.Where(v => v is Display.RhinoPageView ? includePageViews : includeStandardViews).ToArray();
+    }
+    public Display.RhinoPageView[] GetPageViews() { return m_views.OfType<Display.RhinoPageView>().ToArray(); }
+    /// <summary>Adds a layout page of the size (in page units); a headless document has no views.</summary>
+    public Display.RhinoPageView AddPageView(string title) { return AddPageView(title, 297, 210); }
+    public Display.RhinoPageView AddPageView(string title, double pageWidth, double pageHeight)
+    {
+      if (m_doc.IsHeadless) return null;
+      if (string.IsNullOrEmpty(title)) title = "Page " + (GetPageViews().Length + 1);
+      var page = new Display.RhinoPageView(m_doc, title) { PageWidth = pageWidth, PageHeight = pageHeight, PageNumber = GetPageViews().Length };
+      m_views.Add(page);
+      Display.RhinoView.RaiseCreate(page);
+      return page;
+    }
+    /// <summary>Adds a standard view with the projection; a headless document has no views.</summary>
+    public Display.RhinoView Add(string title, Display.DefinedViewportProjection projection, System.Drawing.Rectangle position, bool floating)
+    {
+      if (m_doc.IsHeadless) return null;
+      var view = new Display.RhinoView(m_doc, projection == Display.DefinedViewportProjection.Perspective ? "Perspective" : projection.ToString()) { Floating = floating };
+      view.MainViewport.Name = string.IsNullOrEmpty(title) ? view.MainViewport.Name : title;
+      if (position.Width > 0 && position.Height > 0) view.MainViewport.Size = position.Size;
+      m_views.Add(view);
+      Display.RhinoView.RaiseCreate(view);
+      return view;
+    }
+    public bool ModelSpaceIsActive => !(m_active is Display.RhinoPageView);
+    internal bool Remove(Display.RhinoView view)
+    {
+      if (!m_views.Remove(view)) return false;
+      if (m_active == view) m_active = m_views.FirstOrDefault();
+      Display.RhinoView.RaiseDestroy(view);
+      return true;
+    }
     public Display.RhinoView[] GetStandardRhinoViews() { return m_views.ToArray(); }
     public IEnumerator<Display.RhinoView> GetEnumerator() { return m_views.GetEnumerator(); }
     IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }

@@ -5,14 +5,14 @@ Namespace Grasshopper.Kernel
 ''' Defines a class capable of creating a UUID lut that can be used to look up objects.
 ''' </summary>
 ''' <remarks></remarks>
-Public Class EH_UUID_Lut
+Public Class GH_GuidTable
 
 #Region "Members"
     ''' <summary>
     ''' Defines a LUT key-value store.
     ''' </summary>
     ''' <remarks></remarks>
-    Protected m_LUT As SortedDictionary(Of Guid, List(Of IEH_ActiveObject))
+    Protected m_LUT As SortedDictionary(Of Guid, List(Of IGH_ActiveObject))
 
 #End Region
 
@@ -24,7 +24,7 @@ Public Class EH_UUID_Lut
     Public Sub New()
 
         'Instantiate a new lut.
-        m_LUT = New SortedDictionary(Of Guid, List(Of IEH_ActiveObject))
+        m_LUT = New SortedDictionary(Of Guid, List(Of IGH_ActiveObject))
 
     End Sub
 #End Region
@@ -34,15 +34,15 @@ Public Class EH_UUID_Lut
     ''' Adds a new class to the lut.
     ''' </summary>
     ''' <param name="nUUID">The UUID of the new object.</param>
-    ''' <param name="owner">An IEH_ActiveObject instance that owns this UUID.</param>
+    ''' <param name="owner">An IGH_ActiveObject instance that owns this UUID.</param>
     ''' <remarks></remarks>
-    Public Sub RegisterGuid(ByVal nUUID As Guid, ByVal owner As IEH_ActiveObject)
+    Public Sub Add(ByVal nUUID As Guid, ByVal owner As IGH_ActiveObject)
 
         'Check if the LUT contains this GUID.
         If Not m_LUT.ContainsKey(nUUID) Then
 
             'Add a new registry entry.
-            Dim nLst As New List(Of IEH_ActiveObject)(1)
+            Dim nLst As New List(Of IGH_ActiveObject)(1)
             ' The same owner may be registered twice under one ID; each UnRegisterGuid call
             ' removes only one occurrence.
             nLst.Add(owner)
@@ -62,15 +62,15 @@ Public Class EH_UUID_Lut
     ''' Remove a class from the lut.
     ''' </summary>
     ''' <param name="nUUID">The UUID of the removed object.</param>
-    ''' <param name="owner">An IEH_ActiveObject instance that owns this UUID.</param>
+    ''' <param name="owner">An IGH_ActiveObject instance that owns this UUID.</param>
     ''' <remarks></remarks>
-    Public Sub UnRegisterGuid(ByVal nUUID As Guid, ByVal owner As IEH_ActiveObject)
+    Public Sub Remove(ByVal nUUID As Guid, ByVal owner As IGH_ActiveObject)
 
         'Check if the LUT contains this GUID.
         If Not m_LUT.ContainsKey(nUUID) Then Exit Sub
 
         'Remove the item.
-        Dim oLst As List(Of IEH_ActiveObject) = m_LUT(nUUID)
+        Dim oLst As List(Of IGH_ActiveObject) = m_LUT(nUUID)
         ' An owner that is not in the list leaves the entry untouched.
         If Not oLst.Remove(owner) Then Exit Sub
 
@@ -93,16 +93,16 @@ Public Class EH_UUID_Lut
     End Property
 
     ''' <summary>
-    ''' Retrieves the IEH_ActiveObject instances that own a given UUID.
+    ''' Retrieves the IGH_ActiveObject instances that own a given UUID.
     ''' </summary>
     ''' <param name="id">The UUID to query.</param>
     ''' <value></value>
     ''' <returns>The list of instances that matched the UUID on success, an empty list if the UUID was not found.</returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property Objects(ByVal id As Guid) As List(Of IEH_ActiveObject)
+    Public ReadOnly Property Objects(ByVal id As Guid) As List(Of IGH_ActiveObject)
         Get
             'Check if an entry exists.
-            If Not m_LUT.ContainsKey(id) Then Return New List(Of IEH_ActiveObject)
+            If Not m_LUT.ContainsKey(id) Then Return New List(Of IGH_ActiveObject)
 
             'Return the list.
             Return m_LUT(id)
@@ -120,13 +120,13 @@ Public Class EH_UUID_Lut
     ''' Returns a new list in Guid key order, then registration order within each ID; an owner under
     ''' several IDs, or registered twice, appears once per registration.
     ''' </summary>
-    Public Function FlattenObjectCache() As List(Of IEH_ActiveObject)
+    Public Function FlattenObjectCache() As List(Of IGH_ActiveObject)
 
         'Create a list that will contain absolutely all objects.
-        Dim Curr As New List(Of IEH_ActiveObject)
+        Dim Curr As New List(Of IGH_ActiveObject)
 
         'Compose a large list containing every active object.
-        Dim t As List(Of IEH_ActiveObject)
+        Dim t As List(Of IGH_ActiveObject)
         For Each t In m_LUT.Values
 
             ' m_LUT is protected, so a derived class could store Nothing; RegisterGuid never does.

@@ -1,0 +1,44 @@
+// Stand-in for the host's display (shading) material: colours, shine and transparency.
+using System;
+using System.Drawing;
+
+namespace Rhino.Display
+{
+  public class DisplayMaterial : IDisposable
+  {
+    public DisplayMaterial() : this(Color.FromArgb(255, 128, 128, 128), 0.0) { }
+    public DisplayMaterial(DisplayMaterial other)
+    {
+      Diffuse = other.Diffuse; Specular = other.Specular; Ambient = other.Ambient; Emission = other.Emission;
+      Shine = other.Shine; Transparency = other.Transparency; IsTwoSided = other.IsTwoSided;
+      BackDiffuse = other.BackDiffuse; BackSpecular = other.BackSpecular; BackAmbient = other.BackAmbient; BackEmission = other.BackEmission;
+      BackShine = other.BackShine; BackTransparency = other.BackTransparency;
+    }
+    public DisplayMaterial(DocObjects.Material material)
+      : this(material?.DiffuseColor ?? Color.Gray, material?.SpecularColor ?? Color.White, material?.AmbientColor ?? Color.Black, material?.EmissionColor ?? Color.Black,
+             (material?.Shine ?? 0) / DocObjects.Material.MaxShine, material?.Transparency ?? 0) { }
+    public DisplayMaterial(Color diffuse) : this(diffuse, 0.0) { }
+    public DisplayMaterial(Color diffuse, double transparency) : this(diffuse, Color.White, Color.Black, Color.Black, 0.0, transparency) { }
+    public DisplayMaterial(Color diffuse, Color specular, Color ambient, Color emission, double shine, double transparency)
+    {
+      Diffuse = BackDiffuse = diffuse; Specular = BackSpecular = specular; Ambient = BackAmbient = ambient; Emission = BackEmission = emission;
+      Shine = BackShine = shine; Transparency = BackTransparency = transparency;
+    }
+
+    public Color Diffuse { get; set; }
+    public Color Specular { get; set; }
+    public Color Ambient { get; set; }
+    public Color Emission { get; set; }
+    /// <summary>Shine from 0 to 1.</summary>
+    public double Shine { get; set; }
+    public double Transparency { get; set; }
+    public Color BackDiffuse { get; set; }
+    public Color BackSpecular { get; set; }
+    public Color BackAmbient { get; set; }
+    public Color BackEmission { get; set; }
+    public double BackShine { get; set; }
+    public double BackTransparency { get; set; }
+    public bool IsTwoSided { get; set; }
+    public void Dispose() { }
+  }
+}

@@ -1,0 +1,13 @@
+// Stand-in for the host's kinds of linetype table change.
+namespace Rhino.DocObjects.Tables
+{
+  public enum LinetypeTableEventType
+  {
+    Added = 0,
+    Deleted = 1,
+    Undeleted = 2,
+    Modified = 3,
+    Sorted = 4,
+    Current = 5
+  }
+}

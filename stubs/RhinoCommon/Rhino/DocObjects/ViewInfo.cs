@@ -1,0 +1,17 @@
+// Stand-in for the host's named view: a name and a viewport description.
+using System;
+
+namespace Rhino.DocObjects
+{
+  public class ViewInfo
+  {
+    public ViewInfo() { Viewport = new ViewportInfo(); }
+    public ViewInfo(Display.RhinoViewport rhinoViewport) { Viewport = new ViewportInfo(rhinoViewport); Name = rhinoViewport?.Name; }
+    public ViewInfo(ViewInfo other) { Viewport = new ViewportInfo(other.Viewport); Name = other.Name; NamedViewId = other.NamedViewId; }
+    public string Name { get; set; }
+    public ViewportInfo Viewport { get; set; }
+    public Guid NamedViewId { get; internal set; } = Guid.NewGuid();
+    public double FocalBlurDistance { get; set; }
+    public string WallpaperFilename { get; set; }
+  }
+}

@@ -1,0 +1,19 @@
+// Stand-in for the host's 3dm archive reader of plug-in document data.
+using System.IO;
+
+namespace Rhino.FileIO
+{
+  public class BinaryArchiveReader
+  {
+    readonly BinaryReader m_reader;
+    public BinaryArchiveReader(Stream stream) { m_reader = new BinaryReader(stream); }
+    public bool Read3dmChunkVersion(out int major, out int minor) { major = m_reader.ReadInt32(); minor = m_reader.ReadInt32(); return true; }
+    public byte[] ReadByteArray() { int n = m_reader.ReadInt32(); return m_reader.ReadBytes(n); }
+    public int ReadInt() { return m_reader.ReadInt32(); }
+    public double ReadDouble() { return m_reader.ReadDouble(); }
+    public bool ReadBool() { return m_reader.ReadBoolean(); }
+    public string ReadString() { return m_reader.ReadString(); }
+    public System.Guid ReadGuid() { return new System.Guid(m_reader.ReadBytes(16)); }
+    public bool ReadErrorOccured => false;
+  }
+}

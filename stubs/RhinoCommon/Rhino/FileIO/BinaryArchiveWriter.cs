@@ -1,0 +1,23 @@
+// Stand-in for the host's 3dm archive writer of plug-in document data: a memory stream of chunks.
+using System.IO;
+
+namespace Rhino.FileIO
+{
+  public class BinaryArchiveWriter
+  {
+    readonly BinaryWriter m_writer;
+    public BinaryArchiveWriter(Stream stream) { m_writer = new BinaryWriter(stream); }
+    public bool Write3dmChunkVersion(int major, int minor) { m_writer.Write(major); m_writer.Write(minor); return true; }
+    public void WriteByteArray(System.Collections.Generic.IEnumerable<byte> value)
+    {
+      var bytes = new System.Collections.Generic.List<byte>(value).ToArray();
+      m_writer.Write(bytes.Length); m_writer.Write(bytes);
+    }
+    public void WriteInt(int value) { m_writer.Write(value); }
+    public void WriteDouble(double value) { m_writer.Write(value); }
+    public void WriteBool(bool value) { m_writer.Write(value); }
+    public void WriteString(string value) { m_writer.Write(value ?? string.Empty); }
+    public void WriteGuid(System.Guid value) { m_writer.Write(value.ToByteArray()); }
+    public bool WriteErrorOccured => false;
+  }
+}

@@ -1,0 +1,142 @@
+// Stand-in for the host's annotation base (text, dimensions, leaders): a plane, text and a style whose
+// overridden fields are kept in a child style of the parent style.
+using System;
+using System.Collections.Generic;
+using System.Text;
+using Rhino.DocObjects;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public abstract class AnnotationBase : GeometryBase
+  {
+    DimensionStyle m_override;
+    Plane m_plane = Plane.WorldXY;
+
+    protected AnnotationBase() { }
+
+    public override ObjectType ObjectType => ObjectType.Annotation;
+    public abstract AnnotationType AnnotationType { get; }
+    public Plane Plane { get { return m_plane; } set { m_plane = value; } }
+
+    public Guid DimensionStyleId { get; set; }
+    /// <summary>The style the annotation follows: the active document's style with the id, else that document's current style.</summary>
+    public DimensionStyle ParentDimensionStyle
+    {
+      get
+      {
+        var doc = RhinoDoc.ActiveDoc;
+        return doc?.DimStyles.FindId(DimensionStyleId) ?? doc?.DimStyles.Current ?? new DimensionStyle { Name = "Default" };
+      }
+      set { if (value != null) DimensionStyleId = value.Id; }
+    }
+    /// <summary>The style in effect: the override style when fields are overridden, else the parent.</summary>
+    public DimensionStyle DimensionStyle => GetDimensionStyle(ParentDimensionStyle);
+    public DimensionStyle GetDimensionStyle(DimensionStyle parentDimStyle)
+    {
+      if (m_override == null || parentDimStyle == null) return parentDimStyle;
+      var eff = parentDimStyle.Duplicate();
+      foreach (DimensionStyle.Field f in Enum.GetValues(typeof(DimensionStyle.Field)))
+        if (m_override.IsFieldOverriden(f)) eff.CopyField(m_override, f);
+      return eff;
+    }
+    public bool SetOverrideDimStyle(DimensionStyle OverrideStyle)
+    {
+      if (OverrideStyle == null) { m_override = null; return true; }
+      m_override = OverrideStyle.Duplicate();
+      if (m_override.ParentId == Guid.Empty) m_override.ParentId = DimensionStyleId == Guid.Empty ? Guid.NewGuid() : DimensionStyleId;
+      return true;
+    }
+    public bool HasPropertyOverrides => m_override != null && m_override.HasFieldOverrides;
+    public bool IsPropertyOverridden(DimensionStyle.Field field) { return m_override != null && m_override.IsFieldOverriden(field); }
+    public void ClearPropertyOverride(DimensionStyle.Field field) { m_override?.ClearFieldOverride(field); }
+    public void ClearPropertyOverrides() { m_override = null; }
+    internal DimensionStyle Override()
+    {
+      if (m_override == null) { m_override = ParentDimensionStyle.Duplicate(); m_override.ClearAllFieldOverrides(); m_override.ParentId = DimensionStyleId == Guid.Empty ? Guid.NewGuid() : DimensionStyleId; }
+      return m_override;
+    }
+
+    public double TextHeight { get { return DimensionStyle.TextHeight; } set { Override().TextHeight = value; } }
+    public double DimensionScale { get { return DimensionStyle.DimensionScale; } set { Override().DimensionScale = value; } }
+    public Font Font { get { return DimensionStyle.Font; } set { Override().Font = value; } }
+    public bool MaskEnabled { get { return DimensionStyle.DrawTextMask; } set { Override().DrawTextMask = value; } }
+    public System.Drawing.Color MaskColor { get { return DimensionStyle.MaskColor; } set { Override().MaskColor = value; } }
+    public double MaskOffset { get { return DimensionStyle.MaskOffset; } set { Override().MaskOffset = value; } }
+    public DimensionStyle.MaskFrame MaskFrame { get { return DimensionStyle.MaskFrameType; } set { Override().MaskFrameType = value; } }
+    public bool DrawForward { get { return DimensionStyle.DrawForward; } set { Override().DrawForward = value; } }
+    public TextOrientation TextOrientation { get { return DimensionStyle.TextOrientation; } set { Override().TextOrientation = value; } }
+
+    string m_text = string.Empty;
+    public string PlainText { get { return m_text; } set { m_text = value ?? string.Empty; } }
+    public string PlainTextWithFields => m_text;
+    public string TextFormula { get; set; }
+    public string RichText { get { return PlainTextToRtf(m_text); } set { m_text = RtfToPlainText(value); } }
+    public bool TextIsWrapped { get; set; }
+    public void SetRichText(string rtfText, DimensionStyle dimstyle) { RichText = rtfText; if (dimstyle != null && DimensionStyleId == Guid.Empty) DimensionStyleId = dimstyle.Id; }
+    public double FormatWidth { get; set; }
+    public double TextRotationRadians { get; set; }
+    public double TextRotationDegrees { get { return RhinoMath.ToDegrees(TextRotationRadians); } set { TextRotationRadians = RhinoMath.ToRadians(value); } }
+
+    /// <summary>Rich text with the plain text in one paragraph per line.</summary>
+    public static string PlainTextToRtf(string str)
+    {
+      var sb = new StringBuilder("{\\rtf1\\deff0{\\fonttbl{\\f0 Arial;}}\\f0 ");
+      var lines = (str ?? string.Empty).Replace("\r\n", "\n").Split('\n');
+      for (int i = 0; i < lines.Length; i++)
+      {
+        if (i > 0) sb.Append("\\par ");
+        foreach (var c in lines[i])
+        {
+          if (c == '\\' || c == '{' || c == '}') sb.Append('\\').Append(c);
+          else if (c > 127) sb.Append("\\u").Append((int)c).Append('?');
+          else sb.Append(c);
+        }
+      }
+      return sb.Append('}').ToString();
+    }
+    static string RtfToPlainText(string rtf)
+    {
+      if (string.IsNullOrEmpty(rtf) || !rtf.StartsWith("{\\rtf", StringComparison.Ordinal)) return rtf ?? string.Empty;
+      var sb = new StringBuilder();
+      int depth = 0;
+      for (int i = 0; i < rtf.Length; i++)
+      {
+        char c = rtf[i];
+        if (c == '{') { depth++; continue; }
+        if (c == '}') { depth--; continue; }
+        if (c == '\\')
+        {
+          if (i + 1 < rtf.Length && (rtf[i + 1] == '\\' || rtf[i + 1] == '{' || rtf[i + 1] == '}')) { if (depth == 1) sb.Append(rtf[i + 1]); i++; continue; }
+          int j = i + 1;
+          while (j < rtf.Length && char.IsLetter(rtf[j])) j++;
+          var word = rtf.Substring(i + 1, j - i - 1);
+          int k = j;
+          while (k < rtf.Length && (char.IsDigit(rtf[k]) || rtf[k] == '-')) k++;
+          var num = rtf.Substring(j, k - j);
+          if (k < rtf.Length && rtf[k] == ' ') k++;
+          if (depth == 1)
+          {
+            if (word == "par") sb.Append("\r\n");
+            else if (word == "u" && int.TryParse(num, out int code)) { sb.Append((char)code); if (k < rtf.Length && rtf[k] == '?') k++; }
+          }
+          i = k - 1;
+          continue;
+        }
+        if (depth == 1) sb.Append(c);
+      }
+      return sb.ToString();
+    }
+
+    /// <summary>Points the annotation is defined by, in world coordinates.</summary>
+    internal virtual IEnumerable<Point3d> AnnotationPoints() { yield return m_plane.Origin; }
+    internal override IEnumerable<Point3d> DefiningPoints() { return AnnotationPoints(); }
+    internal override void ApplyTransform(Transform xform) { var p = m_plane; p.Transform(xform); m_plane = p; }
+    internal override GeometryBase DuplicateShallowCopy()
+    {
+      var a = (AnnotationBase)base.DuplicateShallowCopy();
+      a.m_override = m_override?.Duplicate();
+      return a;
+    }
+  }
+}

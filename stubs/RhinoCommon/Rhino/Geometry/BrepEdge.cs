@@ -1,0 +1,37 @@
+// Stand-in for an edge of the host's boundary representation: a straight segment between faces.
+using System;
+using System.Linq;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public class BrepEdge : Curve
+  {
+    readonly Line m_line;
+    internal BrepEdge(Brep brep, int index, Line line) { Brep = brep; EdgeIndex = index; m_line = line; Domain = new Interval(0, line.Length); }
+    public Brep Brep { get; }
+    public int EdgeIndex { get; }
+    internal override Point3d Evaluate(double t) { var d = Domain; return m_line.PointAt(d.Length == 0 ? 0 : (t - d.T0) / d.Length); }
+    public override double GetLength() { return m_line.Length; }
+    public override bool IsPolyline() { return true; }
+    public override bool TryGetPolyline(out Polyline polyline) { polyline = new Polyline(new[] { m_line.From, m_line.To }); return true; }
+    public Curve EdgeCurve => new LineCurve(m_line);
+    public Curve DuplicateCurve() { return new LineCurve(m_line); }
+    /// <summary>Indices of the faces that hold the edge.</summary>
+    public int[] AdjacentFaces()
+    {
+      var result = new System.Collections.Generic.List<int>();
+      for (int f = 0; f < Brep.m_faces.Count; f++)
+      {
+        var loop = Brep.m_faces[f];
+        for (int i = 0; i < loop.Count; i++)
+        {
+          var a = loop[i]; var b = loop[(i + 1) % loop.Count];
+          if ((a.EpsilonEquals(m_line.From, 1e-9) && b.EpsilonEquals(m_line.To, 1e-9)) || (a.EpsilonEquals(m_line.To, 1e-9) && b.EpsilonEquals(m_line.From, 1e-9))) { result.Add(f); break; }
+        }
+      }
+      return result.ToArray();
+    }
+    public EdgeAdjacency Valence { get { int n = AdjacentFaces().Length; return n == 1 ? EdgeAdjacency.Naked : n == 2 ? EdgeAdjacency.Interior : n > 2 ? EdgeAdjacency.NonManifold : EdgeAdjacency.None; } }
+  }
+}

@@ -1,0 +1,57 @@
+// Stand-in for a face of the host's boundary representation: a planar polygon, as a surface over the
+// rectangle of its plane that holds the polygon.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public class BrepFace : Surface
+  {
+    readonly Brep m_brep;
+    readonly int m_index;
+
+    internal BrepFace(Brep brep, int index) { m_brep = brep; m_index = index; }
+
+    List<Point3d> Loop => m_brep.m_faces[m_index];
+    Plane FacePlane
+    {
+      get
+      {
+        var loop = Loop;
+        var n = Brep.PolygonNormal(loop);
+        var x = loop[1] - loop[0];
+        var p = new Plane(loop[0], x, Vector3d.CrossProduct(n, x));
+        return p;
+      }
+    }
+    public Brep Brep => m_brep;
+    public int FaceIndex => m_index;
+    public bool OrientationIsReversed => false;
+    public override DocObjects.ObjectType ObjectType => DocObjects.ObjectType.Surface;
+
+    public override Interval Domain(int direction)
+    {
+      var p = FacePlane;
+      var values = Loop.Select(q => { p.ClosestParameter(q, out double s, out double t); return direction == 0 ? s : t; }).ToList();
+      return new Interval(values.Min(), values.Max());
+    }
+    internal override Point3d Evaluate(double u, double v) { return FacePlane.PointAt(u, v); }
+    public override Vector3d NormalAt(double u, double v) { var n = Brep.PolygonNormal(Loop); n.Unitize(); return n; }
+    public override bool TryGetPlane(out Plane plane, double tolerance) { var p = FacePlane; plane = p; return p.IsValid && Loop.All(q => Math.Abs(p.DistanceTo(q)) <= Math.Max(tolerance, RhinoMath.SqrtEpsilon)); }
+    internal override IEnumerable<Point3d> DefiningPoints() { return Loop; }
+    internal override void ApplyTransform(Transform xform) { m_brep.Transform(xform); }
+    public Surface UnderlyingSurface() { var p = FacePlane; return new PlaneSurface(p, Domain(0), Domain(1)); }
+    public Brep DuplicateFace(bool duplicateMeshes) { return new Brep(new[] { (IEnumerable<Point3d>)Loop.ToList() }); }
+    public override Brep ToBrep() { return DuplicateFace(false); }
+    public BrepLoop OuterLoop => new BrepLoop(this, Loop, BrepLoopType.Outer);
+    public Collections.BrepLoopList Loops => new Collections.BrepLoopList(new[] { OuterLoop });
+    public System.Drawing.Color PerFaceColor
+    {
+      get { return m_brep.m_face_colors.TryGetValue(m_index, out var c) ? c : System.Drawing.Color.Empty; }
+      set { if (value.IsEmpty) m_brep.m_face_colors.Remove(m_index); else m_brep.m_face_colors[m_index] = value; }
+    }
+    public Curve OuterLoopCurve => new PolylineCurve(Loop.Concat(new[] { Loop[0] }));
+  }
+}

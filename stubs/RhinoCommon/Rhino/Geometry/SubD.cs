@@ -1,0 +1,47 @@
+// Stand-in for the host's subdivision object: it keeps its control net; the limit surface is not evaluated.
+using System;
+using System.Collections.Generic;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public class SubD : GeometryBase
+  {
+    internal Mesh m_net;
+
+    public SubD() { }
+
+    public override DocObjects.ObjectType ObjectType => DocObjects.ObjectType.SubD;
+    public static SubD Empty => new SubD();
+    public override bool IsValid => base.IsValid && m_net != null && m_net.Faces.Count > 0;
+    public override bool HasBrepForm => false;
+
+    /// <summary>A subdivision object whose control net is the mesh.</summary>
+    public static SubD CreateFromMesh(Mesh mesh) { return CreateFromMesh(mesh, SubDCreationOptions.Smooth); }
+    public static SubD CreateFromMesh(Mesh mesh, SubDCreationOptions options)
+    {
+      if (mesh == null || mesh.Faces.Count == 0) return null;
+      return new SubD { m_net = (Mesh)mesh.Duplicate() };
+    }
+    /// <summary>Fitting a subdivision object to a surface is not available: null.</summary>
+    public static SubD CreateFromSurface(Surface surface, SubDFromSurfaceMethods method, bool corners) { return null; }
+    /// <summary>The limit surface is not evaluated, so there is no brep form: null.</summary>
+    public Brep ToBrep(SubDToBrepOptions options) { return null; }
+    public Brep ToBrep() { return null; }
+    public Collections.SubDFaceList Faces => new Collections.SubDFaceList(this);
+    /// <summary>Nothing is cached: the control net is all there is.</summary>
+    public void UpdateSurfaceMeshCache(bool lazyUpdate) { }
+    public void ClearEvaluationCache() { }
+    public bool IsSolid => m_net != null && m_net.IsClosed;
+    public Collections.SubDVertexList Vertices => new Collections.SubDVertexList(this);
+    public int FaceCount => m_net?.Faces.Count ?? 0;
+
+    internal override IEnumerable<Point3d> DefiningPoints()
+    {
+      if (m_net == null) yield break;
+      for (int i = 0; i < m_net.Vertices.Count; i++) yield return m_net.Vertices.Point3dAt(i);
+    }
+    internal override void ApplyTransform(Transform xform) { m_net?.Transform(xform); }
+    internal override GeometryBase DuplicateShallowCopy() { var s = (SubD)base.DuplicateShallowCopy(); s.m_net = (Mesh)m_net?.Duplicate(); return s; }
+  }
+}

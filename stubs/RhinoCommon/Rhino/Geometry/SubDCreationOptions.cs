@@ -1,0 +1,16 @@
+// Stand-in for the host's options for subdivision objects made from meshes.
+namespace Rhino.Geometry
+{
+  public class SubDCreationOptions : System.IDisposable
+  {
+    public void Dispose() { }
+    public enum InteriorCreaseOption { Unset = 0, None = 1, AtMeshCrease = 2, AtMeshEdge = 3 }
+    public enum ConvexCornerOption { Unset = 0, None = 1, AtMeshCorner = 2 }
+    public SubDCreationOptions() { }
+    public InteriorCreaseOption InteriorCreaseTest { get; set; } = InteriorCreaseOption.None;
+    public ConvexCornerOption ConvexCornerTest { get; set; } = ConvexCornerOption.None;
+    public static SubDCreationOptions Smooth => new SubDCreationOptions();
+    public static SubDCreationOptions InteriorCreases => new SubDCreationOptions { InteriorCreaseTest = InteriorCreaseOption.AtMeshCrease };
+    public static SubDCreationOptions ConvexCornersAndInteriorCreases => new SubDCreationOptions { InteriorCreaseTest = InteriorCreaseOption.AtMeshCrease, ConvexCornerTest = ConvexCornerOption.AtMeshCorner };
+  }
+}

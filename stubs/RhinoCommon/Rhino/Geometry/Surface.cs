@@ -1,0 +1,122 @@
+// Stand-in for the host's surface base: evaluation through its subclass, closest points by sampling.
+using System;
+using System.Collections.Generic;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public abstract class Surface : GeometryBase
+  {
+    const int Samples = 32;
+    protected Surface() { }
+
+    public override DocObjects.ObjectType ObjectType => DocObjects.ObjectType.Surface;
+    public override bool HasBrepForm => true;
+
+    public abstract Interval Domain(int direction);
+    /// <summary>The point at (u, v).</summary>
+    internal abstract Point3d Evaluate(double u, double v);
+
+    public Point3d PointAt(double u, double v) { return Evaluate(u, v); }
+    public virtual Vector3d NormalAt(double u, double v)
+    {
+      var du = Domain(0); var dv = Domain(1);
+      double hu = Math.Max(Math.Abs(du.Length) * 1e-6, 1e-12), hv = Math.Max(Math.Abs(dv.Length) * 1e-6, 1e-12);
+      double u0 = Math.Max(du.Min, u - hu), u1 = Math.Min(du.Max, u + hu), v0 = Math.Max(dv.Min, v - hv), v1 = Math.Min(dv.Max, v + hv);
+      var n = Vector3d.CrossProduct(Evaluate(u1, v) - Evaluate(u0, v), Evaluate(u, v1) - Evaluate(u, v0));
+      n.Unitize();
+      return n;
+    }
+    public bool FrameAt(double u, double v, out Plane frame)
+    {
+      var du = Domain(0);
+      double h = Math.Max(Math.Abs(du.Length) * 1e-6, 1e-12);
+      var p = Evaluate(u, v);
+      var x = Evaluate(Math.Min(du.Max, u + h), v) - Evaluate(Math.Max(du.Min, u - h), v);
+      var n = NormalAt(u, v);
+      frame = new Plane(p, x, Vector3d.CrossProduct(n, x));
+      return frame.IsValid;
+    }
+    public virtual bool IsClosed(int direction) { return false; }
+    /// <summary>True when the side (0 south, 1 east, 2 north, 3 west) collapses to a point.</summary>
+    public bool IsSingular(int side)
+    {
+      var du = Domain(0); var dv = Domain(1);
+      Point3d a, b;
+      switch (side)
+      {
+        case 0: a = Evaluate(du.T0, dv.T0); b = Evaluate(du.T1, dv.T0); break;
+        case 1: a = Evaluate(du.T1, dv.T0); b = Evaluate(du.T1, dv.T1); break;
+        case 2: a = Evaluate(du.T0, dv.T1); b = Evaluate(du.T1, dv.T1); break;
+        case 3: a = Evaluate(du.T0, dv.T0); b = Evaluate(du.T0, dv.T1); break;
+        default: return false;
+      }
+      if (a.DistanceTo(b) > RhinoMath.ZeroTolerance) return false;
+      var mid = side == 0 ? Evaluate(du.Mid, dv.T0) : side == 1 ? Evaluate(du.T1, dv.Mid) : side == 2 ? Evaluate(du.Mid, dv.T1) : Evaluate(du.T0, dv.Mid);
+      return mid.DistanceTo(a) <= RhinoMath.ZeroTolerance;
+    }
+    /// <summary>Changes the parameter interval of the direction; the shape stays.</summary>
+    public virtual bool SetDomain(int direction, Interval domain) { return false; }
+    public virtual bool IsPeriodic(int direction) { return false; }
+    public virtual bool IsPlanar() { return IsPlanar(RhinoMath.ZeroTolerance); }
+    public virtual bool IsPlanar(double tolerance) { return TryGetPlane(out _, tolerance); }
+    public bool TryGetPlane(out Plane plane) { return TryGetPlane(out plane, RhinoMath.ZeroTolerance); }
+    public virtual bool TryGetPlane(out Plane plane, double tolerance)
+    {
+      var du = Domain(0); var dv = Domain(1);
+      var pts = new List<Point3d>();
+      for (int i = 0; i <= 4; i++) for (int j = 0; j <= 4; j++) pts.Add(Evaluate(du.ParameterAt(i / 4.0), dv.ParameterAt(j / 4.0)));
+      FrameAt(du.Mid, dv.Mid, out plane);
+      foreach (var p in pts) if (Math.Abs(plane.DistanceTo(p)) > Math.Max(tolerance, RhinoMath.SqrtEpsilon)) return false;
+      return plane.IsValid;
+    }
+
+    public bool ClosestPoint(Point3d testPoint, out double u, out double v)
+    {
+      var du = Domain(0); var dv = Domain(1);
+      double best = double.MaxValue; u = du.Min; v = dv.Min;
+      for (int i = 0; i <= Samples; i++)
+        for (int j = 0; j <= Samples; j++)
+        {
+          double s = du.ParameterAt((double)i / Samples), t = dv.ParameterAt((double)j / Samples);
+          double d = Evaluate(s, t).DistanceTo(testPoint);
+          if (d < best) { best = d; u = s; v = t; }
+        }
+      double stepU = du.Length / Samples, stepV = dv.Length / Samples;
+      for (int k = 0; k < 40; k++)
+      {
+        stepU *= 0.5; stepV *= 0.5;
+        for (int i = -1; i <= 1; i++)
+          for (int j = -1; j <= 1; j++)
+          {
+            double s = Math.Max(du.Min, Math.Min(du.Max, u + i * stepU)), t = Math.Max(dv.Min, Math.Min(dv.Max, v + j * stepV));
+            double d = Evaluate(s, t).DistanceTo(testPoint);
+            if (d < best) { best = d; u = s; v = t; }
+          }
+      }
+      return true;
+    }
+
+    internal override IEnumerable<Point3d> DefiningPoints()
+    {
+      var du = Domain(0); var dv = Domain(1);
+      for (int i = 0; i <= Samples; i++) for (int j = 0; j <= Samples; j++) yield return Evaluate(du.ParameterAt((double)i / Samples), dv.ParameterAt((double)j / Samples));
+    }
+
+    /// <summary>The iso-curve at the constant parameter, sampled as a polyline.</summary>
+    public Curve IsoCurve(int direction, double constantParameter)
+    {
+      var d = Domain(direction == 0 ? 0 : 1);
+      var pts = new Polyline();
+      for (int i = 0; i <= Samples; i++)
+      {
+        double t = d.ParameterAt((double)i / Samples);
+        pts.Add(direction == 0 ? Evaluate(t, constantParameter) : Evaluate(constantParameter, t));
+      }
+      return new PolylineCurve(pts);
+    }
+    public Surface DuplicateSurface() { return (Surface)Duplicate(); }
+    /// <summary>Only planar rectangles have a boundary representation here.</summary>
+    public virtual Brep ToBrep() { return null; }
+  }
+}

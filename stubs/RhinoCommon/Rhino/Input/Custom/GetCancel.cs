@@ -1,0 +1,29 @@
+// Stand-in for the host's "wait for a task, Esc cancels" getter: nobody presses Esc here, so it
+// waits for the task and reports its outcome.
+using System;
+using System.Threading;
+using System.Threading.Tasks;
+
+namespace Rhino.Input.Custom
+{
+  public class GetCancel : GetBaseClass
+  {
+    readonly CancellationTokenSource m_source = new CancellationTokenSource();
+    public GetCancel() { Progress = new Progress<double>(p => ProgressValue = p); }
+    public CancellationToken Token => m_source.Token;
+    public IProgress<double> Progress { get; }
+    public double ProgressValue { get; private set; }
+    public bool ProgressReporting { get; set; }
+    public string ProgressMessage { get; set; }
+    public Commands.Result Wait(Task task, RhinoDoc doc)
+    {
+      try { task.Wait(); }
+      catch (AggregateException ex) when (ex.InnerException is OperationCanceledException) { ForceResult(GetResult.Cancel); return Commands.Result.Cancel; }
+      catch (AggregateException) { ForceResult(GetResult.Cancel); return Commands.Result.Failure; }
+      if (task.IsCanceled) { ForceResult(GetResult.Cancel); return Commands.Result.Cancel; }
+      ForceResult(GetResult.NoResult);
+      return Commands.Result.Success;
+    }
+    public override void Dispose() { m_source.Dispose(); }
+  }
+}

@@ -1,0 +1,24 @@
+// Stand-in for the host's per-document run-time data: values kept by key for the session.
+using System;
+using System.Collections.Generic;
+
+namespace Rhino.Runtime
+{
+  public class RuntimeDocumentData
+  {
+    readonly RhinoDoc m_doc;
+    readonly Dictionary<object, object> m_values = new Dictionary<object, object>();
+    internal RuntimeDocumentData(RhinoDoc doc) { m_doc = doc; }
+    public bool ContainsKey(object key) { return m_values.ContainsKey(key); }
+    public bool TryGetValue(object key, out object value) { return m_values.TryGetValue(key, out value); }
+    public object GetValue(object key, Func<RhinoDoc, object> newValue)
+    {
+      if (!m_values.TryGetValue(key, out var value) && newValue != null)
+        m_values[key] = value = newValue(m_doc);
+      return value;
+    }
+    public T GetValue<T>(Func<RhinoDoc, T> newValue) where T : class { return GetValue(typeof(T), d => newValue(d)) as T; }
+    public void SetValue(object key, object value) { m_values[key] = value; }
+    public bool Remove(object key) { return m_values.Remove(key); }
+  }
+}

@@ -1,0 +1,106 @@
+using System;
+using System.IO;
+using System.Linq;
+using Rhino.Runtime.Code;
+using Rhino.Runtime.Code.Execution;
+using Rhino.Runtime.Code.Languages.Python;
+using Rhino.Runtime.Code.Languages.Roslyn;
+using Xunit;
+
+namespace Tests
+{
+  public class ScriptRuntimeTests
+  {
+    static ScriptRuntimeTests()
+    {
+      RhinoCode.SetDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-tests"));
+      CSharpLanguage.Register(RhinoCode.Languages);
+      VBLanguage.Register(RhinoCode.Languages);
+      Python3Language.Register(RhinoCode.Languages);
+    }
+
+    static RunContext Run(Code code, params (string, object)[] inputs)
+    {
+      var context = new RunContext("test");
+      foreach (var (name, value) in inputs)
+        context.Inputs.Set(name, value);
+      foreach (var output in code.Outputs)
+        context.Outputs.Set(output.Name);
+      code.Run(context);
+      return context;
+    }
+
+    [Fact]
+    public void CSharpScriptRunsWithInputsAndOutputs()
+    {
+      var code = RhinoCode.CreateCode("// #! csharp\nusing System.Text;\nvar sb = new StringBuilder();\nsb.Append(a + b);\nc = sb.ToString();\n");
+      code.Inputs.Add("a");
+      code.Inputs.Add("b");
+      code.Outputs.Add("c");
+
+      var context = Run(code, ("a", 2), ("b", 3));
+
+      Assert.Equal("5", context.Outputs.Get("c"));
+    }
+
+    [Fact]
+    public void VisualBasicScriptRunsWithInputsAndOutputs()
+    {
+      var code = RhinoCode.CreateCode("#! visualbasic\nImports System.Text\nDim sb As New StringBuilder()\nsb.Append(a * b)\nc = sb.ToString()\n");
+      code.Inputs.Add("a");
+      code.Inputs.Add("b");
+      code.Outputs.Add("c");
+
+      var context = Run(code, ("a", 4), ("b", 5));
+
+      Assert.Equal("20", context.Outputs.Get("c"));
+    }
+
+    [Fact]
+    public void CSharpCompileErrorNamesItsLine()
+    {
+      var code = RhinoCode.CreateCode("// #! csharp\nint x = 1;\nint y = x +;\n");
+
+      var error = Assert.Throws<CompileException>(() => code.Build(new BuildContext()));
+
+      var diagnostic = error.Diagnosis.First();
+      Assert.Equal(3, diagnostic.Reference.Position.LineNumber);
+    }
+
+    [Fact]
+    public void CSharpRuntimeErrorIsReported()
+    {
+      var code = RhinoCode.CreateCode("// #! csharp\nint x = 0;\nint y = 10 / x;\n");
+
+      var error = Assert.Throws<ExecuteException>(() => Run(code));
+
+      Assert.IsType<DivideByZeroException>(error.InnerException);
+      Assert.Contains(error.Trace, line => line.Text.StartsWith("DivideByZeroException"));
+      Assert.Equal(3, error.Trace.Reference.Position.LineNumber);
+    }
+
+    [Fact]
+    public void Python3ScriptRunsWithInputsAndOutputs()
+    {
+      var code = RhinoCode.CreateCode("#! python 3\nimport math\nc = math.gcd(a, b)\n");
+      code.Inputs.Add("a");
+      code.Inputs.Add("b");
+      code.Outputs.Add("c");
+
+      var context = Run(code, ("a", 12), ("b", 18));
+
+      Assert.Equal(6, context.Outputs.Get("c"));
+    }
+
+    [Fact]
+    public void Python3RuntimeErrorNamesItsLine()
+    {
+      var code = RhinoCode.CreateCode("#! python 3\nx = 0\ny = 10 / x\n");
+
+      var error = Assert.Throws<ExecuteException>(() => Run(code));
+
+      Assert.Equal(3, error.Trace.Reference.Position.LineNumber);
+      Assert.Contains(error.Trace, line => line.Text.StartsWith("ZeroDivisionError"));
+    }
+  }
+}
