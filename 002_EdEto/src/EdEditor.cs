@@ -71,7 +71,13 @@ namespace Ed.Eto
         public int CaretIndex
         {
             get => _text.CaretIndex;
-            set => _text.CaretIndex = Math.Max(0, Math.Min(value, Text.Length));
+            set
+            {
+                // Moving the caret leaves no text selected.
+                var index = Math.Max(0, Math.Min(value, Text.Length));
+                _text.CaretIndex = index;
+                _text.Selection = new Range<int>(index, index - 1);
+            }
         }
 
         public bool ReadOnly
@@ -111,7 +117,7 @@ namespace Ed.Eto
             var current = Text;
             var selection = _text.Selection;
             int start = CaretIndex, length = 0;
-            if (selection.Length() > 0 && selection.Start >= 0 && selection.End < current.Length)
+            if (selection.Length() > 0 && selection.Start >= 0 && selection.End < current.Length && selection.Start <= CaretIndex && CaretIndex <= selection.End + 1)
             {
                 start = selection.Start;
                 length = selection.Length();
@@ -558,9 +564,9 @@ namespace Ed.Eto
 
         void Select(FindMatch match)
         {
-            _text.Selection = new Range<int>(match.Offset, match.Offset + match.Length - 1);
             // The caret sits at the start of the selected match; the next search goes past it.
             _text.CaretIndex = match.Offset;
+            _text.Selection = new Range<int>(match.Offset, match.Offset + match.Length - 1);
         }
 
         string Replacement(FindMatch m, string replacement) => m.Match != null ? m.Match.Result((replacement ?? string.Empty).Replace("$$", "$$$$")) : replacement;

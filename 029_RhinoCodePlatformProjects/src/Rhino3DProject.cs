@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Threading.Tasks;
 using System.Xml;
 using Rhino.Runtime.Code;
 using Rhino.Runtime.Code.Diagnostics;
@@ -38,8 +39,8 @@ namespace RhinoCodePlatform.Projects
 
     protected static readonly LanguageSpec s_ghaLangSpecs_7 = LanguageSpec.Python2;
 
-    protected static readonly ProjectBuildTarget s_r7Target =
-      new("Rhino3D (7.*)", TARGET_APPNAME, new HostVersionSpec(7u), TargetOS.Agnostic, TargetArchitecture.Agnostic, "rh7");
+    protected static readonly ProjectPackageBuild s_r7Target =
+      new("Rhino3D (7.*)", TARGET_APPNAME, new HostVersionSpec(7u), TargetOS.Any, TargetArchitecture.Any, "rh7");
 
     public const string TARGET_APPNAME = "Rhino3D";
     public const string TARGET_OS_WINDOWS = "Windows";
@@ -90,9 +91,9 @@ namespace RhinoCodePlatform.Projects
     /// Attempts to parse a specified version target
     /// </summary>
     /// <param name="targetSpec">Version specifier</param>
-    /// <param name="buildTarget"><c>ProjectBuildTarget</c> instance if the version could be resolved.</param>
+    /// <param name="buildTarget"><c>ProjectPackageBuild</c> instance if the version could be resolved.</param>
     /// <returns><c>true</c> if valid, <c>false</c> if not</returns>
-    public static bool TryParseTargetSpec(string targetSpec, out ProjectBuildTarget buildTarget)
+    public static bool TryParseTargetSpec(string targetSpec, out ProjectPackageBuild buildTarget)
     {
       // OS suffixes are checked before falling back to an OS-agnostic target, so a spec ending in
       // "mac" or "macOS" yields a macOS target and one ending in "win" or "Windows" yields a
@@ -107,7 +108,7 @@ namespace RhinoCodePlatform.Projects
       return TryCreateBuildTarget(new HostVersionSpec(targetSpec), out buildTarget);
     }
 
-    public static bool TryCreateBuildTarget(HostVersionSpec versionSpec, out ProjectBuildTarget buildTarget)
+    public static bool TryCreateBuildTarget(HostVersionSpec versionSpec, out ProjectPackageBuild buildTarget)
     {
       buildTarget = null;
 
@@ -126,7 +127,7 @@ namespace RhinoCodePlatform.Projects
       return true;
     }
 
-    public static bool TryCreateBuildTarget(HostVersionSpec versionSpec, TargetOS os, out ProjectBuildTarget buildTarget)
+    public static bool TryCreateBuildTarget(HostVersionSpec versionSpec, TargetOS os, out ProjectPackageBuild buildTarget)
     {
       buildTarget = null;
 
@@ -143,12 +144,12 @@ namespace RhinoCodePlatform.Projects
     /// <summary>
     ///  Create a new build target
     /// </summary>
-    public static ProjectBuildTarget CreateBuildTarget(uint major)
+    public static ProjectPackageBuild CreateBuildTarget(uint major)
     {
-      return new ProjectBuildTarget($"{TARGET_APPNAME} ({major}.*)", TARGET_APPNAME, new HostVersionSpec(major), TargetOS.Agnostic, TargetArchitecture.Agnostic, $"rh{major}");
+      return new ProjectPackageBuild($"{TARGET_APPNAME} ({major}.*)", TARGET_APPNAME, new HostVersionSpec(major), TargetOS.Any, TargetArchitecture.Any, $"rh{major}");
     }
 
-    public static ProjectBuildTarget CreateBuildTarget(uint major, TargetOS os)
+    public static ProjectPackageBuild CreateBuildTarget(uint major, TargetOS os)
     {
       // Any OS value other than macOS is named and slugged as Windows, so Agnostic passed here
       // still produces a "-win" slug.
@@ -156,21 +157,21 @@ namespace RhinoCodePlatform.Projects
       string osSlug = TargetOS.macOS == os ? TARGET_OS_SLUG_MACOS : TARGET_OS_SLUG_WINDOWS;
       // For major 8 on macOS this gives the title "Rhino3D (8.* - macOS)" and the slug "rh8-mac".
       // The slug also names the build subdirectory in MakeBuildPath.
-      return new ProjectBuildTarget($"{TARGET_APPNAME} ({major}.* - {osName})", TARGET_APPNAME, new HostVersionSpec(major), os, TargetArchitecture.Agnostic, $"rh{major}-{osSlug}");
+      return new ProjectPackageBuild($"{TARGET_APPNAME} ({major}.* - {osName})", TARGET_APPNAME, new HostVersionSpec(major), os, TargetArchitecture.Any, $"rh{major}-{osSlug}");
     }
 
-    public static ProjectBuildTarget CreateBuildTarget(uint major, uint minor)
+    public static ProjectPackageBuild CreateBuildTarget(uint major, uint minor)
     {
-      return new ProjectBuildTarget($"{TARGET_APPNAME} ({major}.{minor})", TARGET_APPNAME, new HostVersionSpec(major, minor), TargetOS.Agnostic, TargetArchitecture.Agnostic, $"rh{major}_{minor}");
+      return new ProjectPackageBuild($"{TARGET_APPNAME} ({major}.{minor})", TARGET_APPNAME, new HostVersionSpec(major, minor), TargetOS.Any, TargetArchitecture.Any, $"rh{major}_{minor}");
     }
 
-    public static ProjectBuildTarget CreateBuildTarget(uint major, uint minor, TargetOS os)
+    public static ProjectPackageBuild CreateBuildTarget(uint major, uint minor, TargetOS os)
     {
       string osName = TargetOS.macOS == os ? TARGET_OS_MACOS : TARGET_OS_WINDOWS;
       string osSlug = TargetOS.macOS == os ? TARGET_OS_SLUG_MACOS : TARGET_OS_SLUG_WINDOWS;
       // For 8.2 on Windows this gives "Rhino3D (8.2 - Windows)" with the slug "rh8_2-win". An
       // underscore separates major from minor and a dash introduces the OS.
-      return new ProjectBuildTarget($"{TARGET_APPNAME} ({major}.{minor} - {osName})", TARGET_APPNAME, new HostVersionSpec(major, minor), os, TargetArchitecture.Agnostic, $"rh{major}_{minor}-{osSlug}");
+      return new ProjectPackageBuild($"{TARGET_APPNAME} ({major}.{minor} - {osName})", TARGET_APPNAME, new HostVersionSpec(major, minor), os, TargetArchitecture.Any, $"rh{major}_{minor}-{osSlug}");
     }
 
     public static bool TryGetLanguageIcon(HostVersionSpec hostVersion, LanguageSpec languageSpec, out SvgSet image)
@@ -295,7 +296,7 @@ namespace RhinoCodePlatform.Projects
     /// <returns></returns>
     public LanguageSpec GetSupportedCommandSpecs()
     {
-      if (!IsLegacyHost(Settings.BuildTarget.Host))
+      if (!IsLegacyHost(Settings.PackageBuild.Host))
         return s_rhpLangSpecs_8;
       return s_rhpLangSpecs_7;
     }
@@ -306,7 +307,7 @@ namespace RhinoCodePlatform.Projects
     /// <returns></returns>
     public LanguageSpec GetSupportedComponentSpecs()
     {
-      if (!IsLegacyHost(Settings.BuildTarget.Host))
+      if (!IsLegacyHost(Settings.PackageBuild.Host))
         return s_ghaLangSpecs_8;
       return s_ghaLangSpecs_7;
     }
@@ -315,7 +316,7 @@ namespace RhinoCodePlatform.Projects
     {
       LanguageSpec supportedSpecs = GetSupportedCommandSpecs();
       foreach (Rhino3DCommand command in GetCodes().OfType<Rhino3DCommand>()
-                                                   .Where(c => c.Exposure < ProjectCodeExposure.Hidden)
+                                                   .Where(c => c.Exposure < ProjectCodeExposure.Exclude)
                                                    .Where(c => supportedSpecs.Matches(c.LanguageSpec)))
       {
         yield return command;
@@ -349,10 +350,10 @@ namespace RhinoCodePlatform.Projects
     /// supporting resources derived from a supplied host.
     /// </summary>
     /// <param name="host">Host to build against</param>
-    /// <param name="target">Project build target with valid <see cref="ProjectBuildTarget.Host"/>.</param>
+    /// <param name="target">Project build target with valid <see cref="ProjectPackageBuild.Host"/>.</param>
     /// <param name="progress">Progress report</param>
     /// <exception cref="ProjectBuildException">Thrown when the build cannot continue</exception>
-    public override void Build(Host host, ProjectBuildTarget target, IProgress<ProgressReport> progress)
+    public override void Package(Host host, ProjectPackageBuild target, IProgress<ProgressReport> progress)
     {
       // Host stays Host.None unless a "host" entry was read from the project file. Files without
       // that entry are rejected here before any build directory is touched.
@@ -440,8 +441,9 @@ namespace RhinoCodePlatform.Projects
     }
 
     /// <inheritdoc cref="Project{TCode,TPath,TIdentity,TSettings,TLibraries,TResources}.Publish" />
-    public override void Publish(Host host, ProjectPublishTarget target, IProgress<ProgressReport> progress)
+    public override Task Publish(Host host, ProjectPackageBuild build, ProjectPackageServer target, IProgress<ProgressReport> progress)
     {
+      return Task.CompletedTask;
     }
 
     /// <summary>
@@ -484,7 +486,7 @@ namespace RhinoCodePlatform.Projects
       // restricted commands and component sources are left out.
       IEnumerable<Rhino3DProjectCode> commands =
         GetCodes().OfType<Rhino3DCommand>()
-                  .Where(c => c.CanExecute && c.Exposure == ProjectCodeExposure.Default);
+                  .Where(c => c.CanExecute && c.Exposure == ProjectCodeExposure.Expose);
 
       Rhino3DProject project =
         new(Id, Settings, commands)
@@ -569,7 +571,7 @@ namespace RhinoCodePlatform.Projects
 
       string sharedPath = PluginPackager.GetSitePath(Path.GetDirectoryName(pluginType.Assembly.Location), PackageSite.shared);
       var references = new List<CompileReference>();
-      foreach (ProjectResource resource in Resources.Where(r => r.IsAssembly))
+      foreach (ProjectResource resource in Resources.Where(r => r.IsLibrary))
       {
         // Only assembly resources become references. Each one is expected under the package's
         // shared site and is looked up by its Title, for example "<plugin dir>/shared/Foo.dll".
@@ -605,7 +607,7 @@ namespace RhinoCodePlatform.Projects
     /// <param name="host">Host to build against</param>
     /// <param name="target">Target to build for</param>
     /// <returns></returns>
-    protected virtual Rhino3DProject CreateBuildProject(Host host, ProjectBuildTarget target)
+    protected virtual Rhino3DProject CreateBuildProject(Host host, ProjectPackageBuild target)
     {
       // MakeBuildPath clears any previous output for this target, so the build project always
       // starts in an empty directory.
@@ -672,7 +674,7 @@ namespace RhinoCodePlatform.Projects
     /// </summary>
     /// <param name="target">Project build target</param>
     /// <returns>Prepared build libraries</returns>
-    protected virtual ProjectLibraries CreateBuildLibraries(ProjectBuildTarget target)
+    protected virtual ProjectLibraries CreateBuildLibraries(ProjectPackageBuild target)
     {
       // Legacy targets get no source libraries here; their libraries are shipped as archives by
       // CreateBuildResources instead.
@@ -685,7 +687,7 @@ namespace RhinoCodePlatform.Projects
         RhinoCode.Logger.Trace("Creating source library \"" + library.Name + "\"");
         // A library that is already a source library is used as it is. A LanguageLibrary is
         // converted into one. Any other type, or a failed conversion, is logged and left out.
-        LanguageSourceLibrary sourceLibrary = library as LanguageSourceLibrary ?? (library as LanguageLibrary)?.CreateSourceLibrary();
+        LanguageSourceLibrary sourceLibrary = library as LanguageSourceLibrary ?? (library as LanguageStoredLibrary)?.CreateSourceLibrary();
         if (sourceLibrary is null)
           RhinoCode.Logger.Trace("Error creating source library \"" + library.Name + "\"");
         else
@@ -700,7 +702,7 @@ namespace RhinoCodePlatform.Projects
     /// <param name="buildPath">Where to pack</param>
     /// <param name="target">Build target</param>
     /// <returns></returns>
-    protected virtual ProjectResources CreateBuildResources(ProjectBuildTarget target, string buildPath)
+    protected virtual ProjectResources CreateBuildResources(ProjectPackageBuild target, string buildPath)
     {
       // For legacy hosts the project's own resources are replaced entirely by the packed library
       // archives. Otherwise the original Resources collection is returned without copying.
@@ -730,11 +732,11 @@ namespace RhinoCodePlatform.Projects
       return Resources;
     }
 
-    protected virtual string MakeBuildPath(ProjectBuildTarget target)
+    protected virtual string MakeBuildPath(ProjectPackageBuild target)
     {
       // The build directory is the settings' build path plus the target slug, for example
       // "<build>/rh8-win". Anything already there is deleted recursively.
-      string buildPath = Path.Combine(Settings.GetBuildPathAt(Storage).ToPath(), target.Slug);
+      string buildPath = Path.Combine(Settings.GetBuildPathAt(Storage).ToNormPath(), target.Slug);
       try
       {
         if (Directory.Exists(buildPath))
@@ -770,7 +772,7 @@ namespace RhinoCodePlatform.Projects
         serializationProject.Host = Host;
         // The codes are collected into a set, so duplicates that compare equal are written only
         // once.
-        serializationProject.m_codes = GetCodes().Select(c => (Rhino3DProjectCode)c.ToRelativeCode(projectLocation)).ToHashSet();
+        serializationProject.m_codes = GetCodes().Select(c => (Rhino3DProjectCode)c.ToRelativeCode(projectLocation)).Distinct().ToList();
 
         return new StorageCharData(JsonStream.Write(serializationProject));
       }
@@ -934,7 +936,7 @@ namespace RhinoCodePlatform.Projects
         // The minimum version must be parsable by System.Version, or an exception ends the load.
         // Only a major of 7 changes the build target; any other value keeps the current target.
         if (minimumRhinoNode is not null && new Version(minimumRhinoNode.InnerText).Major == 7)
-          Settings.BuildTarget = s_r7Target;
+          Settings.PackageBuild = s_r7Target;
       }
 
       if (commandsNode is not null)

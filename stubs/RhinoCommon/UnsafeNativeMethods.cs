@@ -64,6 +64,99 @@ internal static class UnsafeNativeMethods
   }
   #endregion
 
+  #region analysis modes (settings kept for the session; objects picked on the command line)
+  static readonly Dictionary<string, bool> s_analysis_suppressed = new Dictionary<string, bool>();
+  internal static bool CRhinoVisualAnalysisMode_GetCurvatureDisplaySuppressed(uint docSerialNumber) { bool v; return s_analysis_suppressed.TryGetValue("Curvature" + docSerialNumber, out v) && v; }
+  internal static void CRhinoVisualAnalysisMode_SetCurvatureDisplaySuppressed(uint docSerialNumber, bool suppressed) { s_analysis_suppressed["Curvature" + docSerialNumber] = suppressed; }
+  internal static bool CRhinoVisualAnalysisMode_GetCurvatureGraphDisplaySuppressed(uint docSerialNumber) { bool v; return s_analysis_suppressed.TryGetValue("CurvatureGraph" + docSerialNumber, out v) && v; }
+  internal static void CRhinoVisualAnalysisMode_SetCurvatureGraphDisplaySuppressed(uint docSerialNumber, bool suppressed) { s_analysis_suppressed["CurvatureGraph" + docSerialNumber] = suppressed; }
+  internal static bool CRhinoVisualAnalysisMode_GetDirectionDisplaySuppressed(uint docSerialNumber) { bool v; return s_analysis_suppressed.TryGetValue("Direction" + docSerialNumber, out v) && v; }
+  internal static void CRhinoVisualAnalysisMode_SetDirectionDisplaySuppressed(uint docSerialNumber, bool suppressed) { s_analysis_suppressed["Direction" + docSerialNumber] = suppressed; }
+  internal static bool CRhinoVisualAnalysisMode_GetDraftAngleDisplaySuppressed(uint docSerialNumber) { bool v; return s_analysis_suppressed.TryGetValue("DraftAngle" + docSerialNumber, out v) && v; }
+  internal static void CRhinoVisualAnalysisMode_SetDraftAngleDisplaySuppressed(uint docSerialNumber, bool suppressed) { s_analysis_suppressed["DraftAngle" + docSerialNumber] = suppressed; }
+  internal static bool CRhinoVisualAnalysisMode_GetEdgeContinuityDisplaySuppressed(uint docSerialNumber) { bool v; return s_analysis_suppressed.TryGetValue("EdgeContinuity" + docSerialNumber, out v) && v; }
+  internal static void CRhinoVisualAnalysisMode_SetEdgeContinuityDisplaySuppressed(uint docSerialNumber, bool suppressed) { s_analysis_suppressed["EdgeContinuity" + docSerialNumber] = suppressed; }
+  internal static bool CRhinoVisualAnalysisMode_GetEdgeDisplaySuppressed(uint docSerialNumber) { bool v; return s_analysis_suppressed.TryGetValue("Edge" + docSerialNumber, out v) && v; }
+  internal static void CRhinoVisualAnalysisMode_SetEdgeDisplaySuppressed(uint docSerialNumber, bool suppressed) { s_analysis_suppressed["Edge" + docSerialNumber] = suppressed; }
+  internal static bool CRhinoVisualAnalysisMode_GetEmapDisplaySuppressed(uint docSerialNumber) { bool v; return s_analysis_suppressed.TryGetValue("Emap" + docSerialNumber, out v) && v; }
+  internal static void CRhinoVisualAnalysisMode_SetEmapDisplaySuppressed(uint docSerialNumber, bool suppressed) { s_analysis_suppressed["Emap" + docSerialNumber] = suppressed; }
+  internal static bool CRhinoVisualAnalysisMode_GetEndDisplaySuppressed(uint docSerialNumber) { bool v; return s_analysis_suppressed.TryGetValue("End" + docSerialNumber, out v) && v; }
+  internal static void CRhinoVisualAnalysisMode_SetEndDisplaySuppressed(uint docSerialNumber, bool suppressed) { s_analysis_suppressed["End" + docSerialNumber] = suppressed; }
+  internal static bool CRhinoVisualAnalysisMode_GetThicknessDisplaySuppressed(uint docSerialNumber) { bool v; return s_analysis_suppressed.TryGetValue("Thickness" + docSerialNumber, out v) && v; }
+  internal static void CRhinoVisualAnalysisMode_SetThicknessDisplaySuppressed(uint docSerialNumber, bool suppressed) { s_analysis_suppressed["Thickness" + docSerialNumber] = suppressed; }
+  internal static bool CRhinoVisualAnalysisMode_GetZebraDisplaySuppressed(uint docSerialNumber) { bool v; return s_analysis_suppressed.TryGetValue("Zebra" + docSerialNumber, out v) && v; }
+  internal static void CRhinoVisualAnalysisMode_SetZebraDisplaySuppressed(uint docSerialNumber, bool suppressed) { s_analysis_suppressed["Zebra" + docSerialNumber] = suppressed; }
+  static int s_edge_continuity_Density = 1;
+  internal static int CRhEdgeContinuity_Density() { return s_edge_continuity_Density; }
+  internal static void CRhEdgeContinuity_SetDensity(int value) { s_edge_continuity_Density = value; }
+  static double s_edge_continuity_CurvatureScale = 1.0;
+  internal static double CRhEdgeContinuity_CurvatureScale() { return s_edge_continuity_CurvatureScale; }
+  internal static void CRhEdgeContinuity_SetCurvatureScale(double value) { s_edge_continuity_CurvatureScale = value; }
+  static double s_edge_continuity_CurvatureTolerance = 0.05;
+  internal static double CRhEdgeContinuity_CurvatureTolerance() { return s_edge_continuity_CurvatureTolerance; }
+  internal static void CRhEdgeContinuity_SetCurvatureTolerance(double value) { s_edge_continuity_CurvatureTolerance = value; }
+  static double s_edge_continuity_DistanceScale = 1.0;
+  internal static double CRhEdgeContinuity_DistanceScale() { return s_edge_continuity_DistanceScale; }
+  internal static void CRhEdgeContinuity_SetDistanceScale(double value) { s_edge_continuity_DistanceScale = value; }
+  static double s_edge_continuity_DistanceTolerance = 0.01;
+  internal static double CRhEdgeContinuity_DistanceTolerance() { return s_edge_continuity_DistanceTolerance; }
+  internal static void CRhEdgeContinuity_SetDistanceTolerance(double value) { s_edge_continuity_DistanceTolerance = value; }
+  static double s_edge_continuity_TangencyScale = 1.0;
+  internal static double CRhEdgeContinuity_TangencyScale() { return s_edge_continuity_TangencyScale; }
+  internal static void CRhEdgeContinuity_SetTangencyScale(double value) { s_edge_continuity_TangencyScale = value; }
+  static double s_edge_continuity_TangentTolerance = 1.0;
+  internal static double CRhEdgeContinuity_TangentTolerance() { return s_edge_continuity_TangentTolerance; }
+  internal static void CRhEdgeContinuity_SetTangentTolerance(double value) { s_edge_continuity_TangentTolerance = value; }
+  static bool s_edge_continuity_ShowCurvature = true;
+  internal static bool CRhEdgeContinuity_ShowCurvature() { return s_edge_continuity_ShowCurvature; }
+  internal static void CRhEdgeContinuity_SetShowCurvature(bool value) { s_edge_continuity_ShowCurvature = value; }
+  static bool s_edge_continuity_ShowDistance = true;
+  internal static bool CRhEdgeContinuity_ShowDistance() { return s_edge_continuity_ShowDistance; }
+  internal static void CRhEdgeContinuity_SetShowDistance(bool value) { s_edge_continuity_ShowDistance = value; }
+  static bool s_edge_continuity_ShowTangency = true;
+  internal static bool CRhEdgeContinuity_ShowTangency() { return s_edge_continuity_ShowTangency; }
+  internal static void CRhEdgeContinuity_SetShowTangency(bool value) { s_edge_continuity_ShowTangency = value; }
+  static int s_edge_continuity_GoodHairColor = unchecked((int)0xFF00FF00);
+  internal static int CRhEdgeContinuity_GoodHairColor() { return s_edge_continuity_GoodHairColor; }
+  internal static void CRhEdgeContinuity_SetGoodHairColor(int value) { s_edge_continuity_GoodHairColor = value; }
+  static int s_edge_continuity_BadHairColor = unchecked((int)0xFFFF0000);
+  internal static int CRhEdgeContinuity_BadHairColor() { return s_edge_continuity_BadHairColor; }
+  internal static void CRhEdgeContinuity_SetBadHairColor(int value) { s_edge_continuity_BadHairColor = value; }
+  static int s_edge_continuity_MaxHairColor = unchecked((int)0xFF0000FF);
+  internal static int CRhEdgeContinuity_MaxHairColor() { return s_edge_continuity_MaxHairColor; }
+  internal static void CRhEdgeContinuity_SetMaxHairColor(int value) { s_edge_continuity_MaxHairColor = value; }
+  static Rhino.Display.VisualAnalysisMode.EdgeContinuityMode s_edge_continuity_mode = Rhino.Display.VisualAnalysisMode.EdgeContinuityMode.Distance;
+  internal static Rhino.Display.VisualAnalysisMode.EdgeContinuityMode CRhEdgeContinuity_Continuity() { return s_edge_continuity_mode; }
+  internal static void CRhEdgeContinuity_SetContinuity(Rhino.Display.VisualAnalysisMode.EdgeContinuityMode mode) { s_edge_continuity_mode = mode; }
+  /// <summary>Turns the edge continuity display off for every object in every document.</summary>
+  internal static void CRhEdgeContinuity_Off()
+  {
+    var mode = Rhino.Display.VisualAnalysisMode.Find(Rhino.Display.VisualAnalysisMode.RhinoEdgeContinuityAlalysisModeId);
+    foreach (var doc in Rhino.RhinoDoc.OpenDocuments()) foreach (var o in doc.Objects) if (o.InVisualAnalysisMode(mode)) o.EnableVisualAnalysisMode(mode, false);
+  }
+  internal static void CRhEdgeContinuity_RemoveAllEdgeContinuityPairs() { CRhEdgeContinuity_Off(); }
+  /// <summary>Asks for objects on the command line and turns the analysis mode on (add) or off (remove) for them; the count changed.</summary>
+  internal static int RHC_RhAnalysisModeOnAddObjectsButton(Guid analysisModeId) { return PickForAnalysis(analysisModeId, true); }
+  internal static int RHC_RhAnalysisModeOnRemoveObjectsButton(Guid analysisModeId) { return PickForAnalysis(analysisModeId, false); }
+  static int PickForAnalysis(Guid analysisModeId, bool enable)
+  {
+    var mode = Rhino.Display.VisualAnalysisMode.Find(analysisModeId);
+    if (mode == null) return 0;
+    var go = new Rhino.Input.Custom.GetObject();
+    go.SetCommandPrompt(enable ? "Select objects for " + mode.Name + " analysis" : "Select objects to remove from " + mode.Name + " analysis");
+    go.SetCustomGeometryFilter((o, g, c) => mode.ObjectSupportsAnalysisMode(o) && o.InVisualAnalysisMode(mode) != enable);
+    if (go.GetMultiple(1, 0) != Rhino.Input.GetResult.Object) return 0;
+    int n = 0;
+    foreach (var r in go.Objects()) if (r.Object()?.EnableVisualAnalysisMode(mode, enable) == true) n++;
+    return n;
+  }
+  static readonly Dictionary<uint, bool> s_mru_enabled = new Dictionary<uint, bool>();
+  internal static void RHC_EnableMruCommandList(uint docSerialNumber, bool enable) { s_mru_enabled[docSerialNumber] = enable; }
+  /// <summary>The markup tool and view: no markup is active in this host.</summary>
+  internal static void ON_Markup_Active_Tool(uint docSerialNumber, IntPtr pString) { Rhino.Runtime.InteropWrappers.StringWrapper.SetStringOnPointer(pString, string.Empty); }
+  internal static bool Markup_Active_View(uint docSerialNumber, ref Rhino.Geometry.Plane plane) { return false; }
+  #endregion
+
   #region layer utilities (the document's layers)
   /// <summary>Fills the array with the indices of the layers of the selected objects; returns their count.</summary>
   internal static int CRhinoLayerUtilities_ExpandSelectObjectlayers(uint docSerialNumber, IntPtr pLayerIndices)

@@ -5,19 +5,42 @@ using Rhino.Runtime.Code;
 using Rhino.Runtime.Code.Execution;
 using Rhino.Runtime.Code.Languages.Python;
 using Rhino.Runtime.Code.Languages.Roslyn;
+using Rhino.Runtime.Code.Storage.Local;
 using Xunit;
 
 namespace Tests
 {
+  /// <summary>
+  /// The runtime the script tests share: its folder, languages and the local storage site. The
+  /// tests that use it run one class at a time (RhinoCode's folder and logger are global).
+  /// </summary>
+  static class ScriptRuntime
+  {
+    public const string Collection = "RhinoCode";
+    static readonly object s_lock = new object();
+    static bool s_started;
+
+    public static void Start()
+    {
+      lock (s_lock)
+      {
+        if (s_started)
+          return;
+        RhinoCode.SetDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-tests"));
+        CSharpLanguage.Register(RhinoCode.Languages);
+        VBLanguage.Register(RhinoCode.Languages);
+        Python3Language.Register(RhinoCode.Languages);
+        if (RhinoCode.StorageSites.LocalSite() is null)
+          RhinoCode.StorageSites.Register(new ConsoleFileStorageSite());
+        s_started = true;
+      }
+    }
+  }
+
+  [Collection(ScriptRuntime.Collection)]
   public class ScriptRuntimeTests
   {
-    static ScriptRuntimeTests()
-    {
-      RhinoCode.SetDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-tests"));
-      CSharpLanguage.Register(RhinoCode.Languages);
-      VBLanguage.Register(RhinoCode.Languages);
-      Python3Language.Register(RhinoCode.Languages);
-    }
+    static ScriptRuntimeTests() => ScriptRuntime.Start();
 
     static RunContext Run(Code code, params (string, object)[] inputs)
     {

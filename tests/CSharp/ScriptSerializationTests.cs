@@ -7,13 +7,10 @@ using Xunit;
 
 namespace Tests
 {
+  [Collection(ScriptRuntime.Collection)]
   public class ScriptSerializationTests
   {
-    static ScriptSerializationTests()
-    {
-      RhinoCode.SetDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-tests"));
-      CSharpLanguage.Register(RhinoCode.Languages);
-    }
+    static ScriptSerializationTests() => ScriptRuntime.Start();
 
     [Fact]
     public void CodeRoundTripsThroughJsonAndRuns()

@@ -142,7 +142,7 @@ namespace Commands.UI
             // m_text_xform up to date.
             Get();
             var rc = CommandResult();
-            if (rc == Result.Success)
+            if (rc == Rhino.Commands.Result.Success)
             {
                 // Apply any rotation to the transformation and then update the plane accordingly
                 var rot = Transform.Rotation(-m_text.TextRotationRadians, plane.ZAxis, Rhino.Geometry.Point3d.Origin);

@@ -8,10 +8,10 @@ Namespace Grasshopper.GUI
   ''' Hosts a control in a drop-down, followed by Commit and Cancel items. With focus locking,
   ''' focusing the control disables the parent drop-downs and enables both items.
   ''' </summary>
-  Public Class GH_MenuCustomControlCollection
+  Public Class GH_MenuCustomControl
 
 #Region "Members"
-    Public Event KeyDown(sender As GH_MenuCustomControlCollection, e As KeyEventArgs)
+    Public Event KeyDown(sender As GH_MenuCustomControl, e As KeyEventArgs)
 
     Private m_customitem As Control
     Private m_commititem As ToolStripMenuItem
@@ -182,5 +182,13 @@ Namespace Grasshopper.GUI
       m_dropdown.Close(ToolStripDropDownCloseReason.AppClicked)
     End Sub
 
+  End Class
+
+  ''' <summary>The earlier name of GH_MenuCustomControl.</summary>
+  Public Class GH_MenuCustomControlCollection
+    Inherits GH_MenuCustomControl
+    Public Sub New(dropdown As ToolStripDropDown, control As Control, lockFocus As Boolean, width As Integer)
+      MyBase.New(dropdown, control, lockFocus, width)
+    End Sub
   End Class
 End Namespace

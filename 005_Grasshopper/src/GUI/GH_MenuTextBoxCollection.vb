@@ -7,11 +7,11 @@ Namespace Grasshopper.GUI
   ''' <summary>
   ''' Hosts a text box in a drop-down. Commit and Cancel items exist only when focus locking is on.
   ''' </summary>
-  Public Class GH_MenuTextBoxCollection
+  Public Class GH_MenuTextBox
 
 #Region "Members"
-    Public Event TextChanged(sender As GH_MenuTextBoxCollection, nText As String)
-    Public Event KeyDown(sender As GH_MenuTextBoxCollection, e As KeyEventArgs)
+    Public Event TextChanged(sender As GH_MenuTextBox, nText As String)
+    Public Event KeyDown(sender As GH_MenuTextBox, e As KeyEventArgs)
 
     Protected m_OriginalText As String
     Protected m_ItemIndex As Integer = -1
@@ -161,5 +161,13 @@ Namespace Grasshopper.GUI
       Next
     End Sub
 
+  End Class
+
+  ''' <summary>The earlier name of GH_MenuTextBox.</summary>
+  Public Class GH_MenuTextBoxCollection
+    Inherits GH_MenuTextBox
+    Public Sub New(ByVal nDropDown As ToolStripDropDown, ByVal nText As String, ByVal bLockFocus As Boolean)
+      MyBase.New(nDropDown, nText, bLockFocus)
+    End Sub
   End Class
 End Namespace

@@ -34,7 +34,7 @@ Partial Class GH_MeshingParametersFrontEnd
     Me.RefineAngle = New Grasshopper.GUI.GH_DigitScroller()
     Me.RelativeTolerance = New Grasshopper.GUI.GH_DigitScroller()
     Me.Tolerance = New Grasshopper.GUI.GH_DigitScroller()
-    Me.GH_HorizontalSeparator2 = New Grasshopper.GUI.Base.GH_HorizontalSeparator()
+    Me.GH_HorizontalSeparator2 = New Grasshopper.GUI.GH_HorizontalSeparator()
     Me.MaximumEdgeLength = New Grasshopper.GUI.GH_DigitScroller()
     Me.RefineGrid = New System.Windows.Forms.CheckBox()
     Me.MinimumEdgeLength = New Grasshopper.GUI.GH_DigitScroller()
@@ -45,7 +45,7 @@ Partial Class GH_MeshingParametersFrontEnd
     Me.GridAmplification = New Grasshopper.GUI.GH_DigitScroller()
     Me.MaximumGridCount = New Grasshopper.GUI.GH_DigitScroller()
     Me.MinimumGridCount = New Grasshopper.GUI.GH_DigitScroller()
-    Me.GH_HorizontalSeparator1 = New Grasshopper.GUI.Base.GH_HorizontalSeparator()
+    Me.GH_HorizontalSeparator1 = New Grasshopper.GUI.GH_HorizontalSeparator()
     Me.ToolTip = New System.Windows.Forms.ToolTip(Me.components)
     Me.OptionTable.SuspendLayout()
     Me.PostProcessGroup.SuspendLayout()
@@ -512,10 +512,10 @@ Partial Class GH_MeshingParametersFrontEnd
   Friend WithEvents RefineGrid As System.Windows.Forms.CheckBox
   Friend WithEvents MinimumEdgeLength As GH_DigitScroller
   Friend WithEvents MaximumEdgeLength As GH_DigitScroller
-  Friend WithEvents GH_HorizontalSeparator1 As Grasshopper.GUI.Base.GH_HorizontalSeparator
+  Friend WithEvents GH_HorizontalSeparator1 As Grasshopper.GUI.GH_HorizontalSeparator
   Friend WithEvents GridAmplification As GH_DigitScroller
   Friend WithEvents GridAngle As GH_DigitScroller
-  Friend WithEvents GH_HorizontalSeparator2 As Grasshopper.GUI.Base.GH_HorizontalSeparator
+  Friend WithEvents GH_HorizontalSeparator2 As Grasshopper.GUI.GH_HorizontalSeparator
   Friend WithEvents GridAspectRatio As GH_DigitScroller
   Friend WithEvents Tolerance As GH_DigitScroller
   Friend WithEvents RelativeTolerance As GH_DigitScroller

@@ -4,6 +4,7 @@ Namespace Grasshopper.GUI
   ''' </summary>
 Public NotInheritable Class GH_TooltipDisplayEventArgs
   Inherits EventArgs
+  Implements IGH_Tooltip
 
 #Region " Members "
   Private m_icon As Bitmap
@@ -54,7 +55,7 @@ Public NotInheritable Class GH_TooltipDisplayEventArgs
   ''' Gets or sets the small icon to be placed in the upper left corner of the tooltip.
   ''' The recommended size is 24x24 pixels.
   ''' </summary>
-  Public Property Icon() As Bitmap
+  Public Property Icon() As Bitmap Implements IGH_Tooltip.Icon
     Get
       Return m_icon
     End Get
@@ -80,7 +81,7 @@ Public NotInheritable Class GH_TooltipDisplayEventArgs
   ''' <summary>
   ''' Gets or sets the title to display. Title text is displayed in bold letters.
   ''' </summary>
-  Public Property Title() As String
+  Public Property Title() As String Implements IGH_Tooltip.Title
     Get
       Return m_title
     End Get
@@ -92,7 +93,7 @@ Public NotInheritable Class GH_TooltipDisplayEventArgs
   ''' <summary>
   ''' Gets or sets the text to display.  Text is displayed in regular font.
   ''' </summary>
-  Public Property Text() As String
+  Public Property Text() As String Implements IGH_Tooltip.Text
     Get
       Return m_text
     End Get
@@ -104,7 +105,7 @@ Public NotInheritable Class GH_TooltipDisplayEventArgs
   ''' <summary>
   ''' Gets or sets the description to display.
   ''' </summary>
-  Public Property Description() As String
+  Public Property Description() As String Implements IGH_Tooltip.Description
     Get
       Return m_description
     End Get

@@ -35,7 +35,7 @@ Namespace Grasshopper.GUI
 
 #Region "box union algorithm"
 
-    Public Shared Function BoxUnion(rectangles As IEnumerable(Of Drawing.Rectangle)) As List(Of Point())
+    Public Shared Function BoxUnion(rectangles As IEnumerable(Of Drawing.Rectangle)) As List(Of Drawing.Point())
 
       Dim boxesT As Drawing.Rectangle() = SimplifyBoxes(rectangles)
       If (boxesT Is Nothing) Then Return Nothing
@@ -108,12 +108,12 @@ Namespace Grasshopper.GUI
     End Function
 
     Private Class PointComparer
-      Implements IComparer(Of Point)
+      Implements IComparer(Of Drawing.Point)
 
       ''' <summary>
       ''' Orders by X, then Y. It returns 0 only for identical points.
       ''' </summary>
-      Public Function Compare(A As Point, B As Point) As Integer Implements IComparer(Of Point).Compare
+      Public Function Compare(A As Drawing.Point, B As Drawing.Point) As Integer Implements IComparer(Of Drawing.Point).Compare
 
         If (A.X < B.X) Then
           Return -1
@@ -134,7 +134,7 @@ Namespace Grasshopper.GUI
     ''' corner of the same box. A box resting on this corner either continues the left edge upwards
     ''' or turns it left.
     ''' </summary>
-    Private Shared Function BoxUnion_MoveUp(p0 As Point, boxes As Rectangle(), box_idx As Integer, outline As List(Of Point)) As Boolean
+    Private Shared Function BoxUnion_MoveUp(p0 As Drawing.Point, boxes As Rectangle(), box_idx As Integer, outline As List(Of Drawing.Point)) As Boolean
       'Move from the p0 to the corners "above" us.
       Dim p1 As Point = New Point(boxes(box_idx).Left, boxes(box_idx).Top)
       outline.Add(p1)
@@ -161,7 +161,7 @@ Namespace Grasshopper.GUI
       Return BoxUnion_MoveRight(p1, boxes, box_idx, outline)
     End Function
 
-    Private Shared Function BoxUnion_MoveRight(p0 As Point, boxes As Rectangle(), box_idx As Integer, outline As List(Of Point)) As Boolean
+    Private Shared Function BoxUnion_MoveRight(p0 As Drawing.Point, boxes As Rectangle(), box_idx As Integer, outline As List(Of Drawing.Point)) As Boolean
 
       Dim p1 As Point = New Point(boxes(box_idx).Right, boxes(box_idx).Top)
       Dim best As Integer = Integer.MaxValue
@@ -202,7 +202,7 @@ Namespace Grasshopper.GUI
       Return (BoxUnion_MoveDown(p1, boxes, box_idx, outline))
     End Function
 
-    Private Shared Function BoxUnion_MoveDown(p0 As Point, boxes As Rectangle(), box_idx As Integer, outline As List(Of Point)) As Boolean
+    Private Shared Function BoxUnion_MoveDown(p0 As Drawing.Point, boxes As Rectangle(), box_idx As Integer, outline As List(Of Drawing.Point)) As Boolean
 
       Dim p1 As Point = New Point(boxes(box_idx).Right, boxes(box_idx).Bottom)
       outline.Add(p1)
@@ -223,7 +223,7 @@ Namespace Grasshopper.GUI
       Return BoxUnion_MoveLeft(p1, boxes, box_idx, outline)
     End Function
 
-    Private Shared Function BoxUnion_MoveLeft(p0 As Point, boxes As Rectangle(), box_idx As Integer, outline As List(Of Point)) As Boolean
+    Private Shared Function BoxUnion_MoveLeft(p0 As Drawing.Point, boxes As Rectangle(), box_idx As Integer, outline As List(Of Drawing.Point)) As Boolean
 
       Dim p1 As Point = New Point(boxes(box_idx).Left, boxes(box_idx).Bottom)
       Dim best As Integer = Integer.MaxValue
@@ -330,7 +330,7 @@ Namespace Grasshopper.GUI
       Return B
     End Function
 
-    Public Shared Function FilletPolyline(corners As Point(), radius As Integer) As GraphicsPath
+    Public Shared Function FilletPolyline(corners As Drawing.Point(), radius As Integer) As GraphicsPath
       If (corners Is Nothing) Then Throw New ArgumentNullException("corners")
 
       Dim pf As PointF() = New PointF(corners.Length - 1) {}

@@ -2,7 +2,7 @@ Imports Microsoft.VisualBasic
 Imports System.Drawing
 
 Namespace Grasshopper.GUI
-Public Interface IEH_FileDropTarget
+Public Interface IGH_FileDropTarget
 
     ''' <summary>
     ''' Checks the path only, without the drop position that HandleDrop receives.

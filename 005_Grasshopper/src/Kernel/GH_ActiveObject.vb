@@ -229,6 +229,7 @@ Namespace Grasshopper.Kernel
             Me.Menu_AppendWarningsAndErrors(iMenu)
             GH_DocumentObject.Menu_AppendSeparator(iMenu)
             Me.Menu_AppendDerivedItems(iMenu)
+            Me.AppendAdditionalMenuItems(iMenu)
             GH_DocumentObject.Menu_AppendSeparator(iMenu)
             Me.Menu_AppendObjectHelp(iMenu)
         End Function
@@ -336,9 +337,6 @@ Namespace Grasshopper.Kernel
                 Me.m_Preview = Value
             End Set
         End Property
-        Public Overridable Sub BakePreview(ByVal iConduit As Grasshopper.Display.GH_Conduit)
-            ' do nothing in base implementation.
-        End Sub
 #End Region 'Preview Item Implementation
 #Region "Geometry baking"
         ''' <summary>Invoke this function to bake geometry to a certain document 

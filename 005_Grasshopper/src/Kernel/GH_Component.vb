@@ -154,19 +154,6 @@ Namespace Grasshopper.Kernel
             Next
         End Sub 'RegisterRemoteUUIDs
 
-        Public Overrides Sub BakePreview(ByVal iConduit As GH_Conduit)
-            ' Nothing is drawn while the component's preview is off. Inputs are drawn only when
-            ' they have no sources, and outputs whenever their own preview is on.
-            If PreviewGeometry = False Then Exit Sub
-            For Each iParam As IGH_Param In Params.Input
-                If iParam.SourceCount = 0 AndAlso iParam.PreviewGeometry Then iParam.BakePreview(iConduit)
-            Next
-            For Each iParam As IGH_Param In Params.Output
-                If iParam.PreviewGeometry Then
-                    iParam.BakePreview(iConduit)
-                End If
-            Next
-        End Sub 'BakePreview
 
 #End Region
 
@@ -252,7 +239,7 @@ Namespace Grasshopper.Kernel
 
             'Append Custom Items
             Menu_AppendSeparator(iMenu)
-            Menu_AppendCustomComponentItems(iMenu)
+            AppendAdditionalComponentMenuItems(iMenu)
 
             'Variable Param Manager
             ParamManager_AppendToMenu(iMenu)
@@ -382,7 +369,7 @@ Namespace Grasshopper.Kernel
             ExpireSolution(True)
         End Sub
 
-        Protected Overridable Sub Menu_AppendCustomComponentItems(ByVal iMenu As ToolStripDropDown)
+        Protected Overridable Sub AppendAdditionalComponentMenuItems(ByVal iMenu As ToolStripDropDown)
             'Default does nothing
         End Sub
 
@@ -548,6 +535,7 @@ Namespace Grasshopper.Kernel
                     Exit Sub
             End Select
             Phase = GH_SolutionPhase.Computing
+            BeforeSolveInstance()
 
             Dim iterator As New GH_StructureIterator(Me)
 
@@ -555,6 +543,7 @@ Namespace Grasshopper.Kernel
             ' EnsureAssignments around it.
             If Params.Input.Count = 0 Then
                 SolveInstance(iterator)
+                AfterSolveInstance()
                 Phase = GH_SolutionPhase.Computed
                 Exit Sub
             End If
@@ -567,6 +556,7 @@ Namespace Grasshopper.Kernel
                 ' inputs still reach SolveInstance.
                 If ghParam.Optional Then Continue For
                 If ghParam.VolatileData.IsEmpty Then
+                    AfterSolveInstance()
                     Phase = GH_SolutionPhase.Computed
                     Exit Sub
                 End If
@@ -577,16 +567,19 @@ Namespace Grasshopper.Kernel
                 ' With tree-only inputs there is a single SolveInstance call and the iterator
                 ' never moves.
                 Solution_Compute_TreeOnlyAccess(iterator)
+                AfterSolveInstance()
                 Phase = GH_SolutionPhase.Computed
                 Exit Sub
             ElseIf Params.OnlyTreeAndListParameters Then
                 Solution_Compute_TreeAndListAccess(iterator)
+                AfterSolveInstance()
                 Phase = GH_SolutionPhase.Computed
                 Exit Sub
             End If
 
             'We have some kind of crazy mixture going on.
             Solution_Compute_MixedAccess(iterator)
+            AfterSolveInstance()
             Phase = GH_SolutionPhase.Computed
         End Sub
 #Region "New Version"
@@ -657,6 +650,16 @@ Namespace Grasshopper.Kernel
         ''' tries to evaluate this GH_IndexList at as high a dimension as possible.
         ''' </param>
         Protected MustOverride Sub SolveInstance(ByVal DA As IGH_DataAccess)
+        ''' <summary>
+        ''' Runs once per solution before the first SolveInstance call.
+        ''' </summary>
+        Protected Overridable Sub BeforeSolveInstance()
+        End Sub
+        ''' <summary>
+        ''' Runs once per solution after the last SolveInstance call.
+        ''' </summary>
+        Protected Overridable Sub AfterSolveInstance()
+        End Sub
 #End Region
 #End Region
 #End Region

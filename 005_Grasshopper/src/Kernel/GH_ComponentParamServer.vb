@@ -654,7 +654,7 @@ Namespace Grasshopper.Kernel
       Return BitConverter.ToInt32(bits, 0) Xor BitConverter.ToInt32(bits, 4)
     End Function
 
-    Public Function GetHashCode(fields As GH_ParamHashFields) As Guid
+    Public Overloads Function GetHashCode(fields As GH_ParamHashFields) As Guid
 
       ' Both None and a mask with neither Input nor Output return an empty Guid.
       If (fields = GH_ParamHashFields.None) Then Return New Guid()

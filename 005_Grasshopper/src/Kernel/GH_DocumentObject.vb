@@ -200,6 +200,12 @@ Namespace Grasshopper.Kernel
         End Function
 
         ''' <summary>
+        ''' Derived types add their own items to the object menu here.
+        ''' </summary>
+        Public Overridable Sub AppendAdditionalMenuItems(ByVal menu As System.Windows.Forms.ToolStripDropDown)
+        End Sub
+
+        ''' <summary>
         ''' This returns Nothing without adding anything when the menu is empty or already ends in a
         ''' separator. Callers can therefore call it freely without producing leading or doubled
         ''' separators, but they must allow for a Nothing result.

@@ -16,7 +16,7 @@ Namespace Grasshopper.Kernel
   Public MustInherit Class GH_ScriptInstance
     Implements IGH_ScriptInstance
 
-    Public Overridable ReadOnly Property ClippingBox() As Rhino.Geometry.BoundingBox
+    Public Overridable ReadOnly Property ClippingBox() As Rhino.Geometry.BoundingBox Implements IGH_PreviewObject.ClippingBox
       Get
         ' An empty box adds nothing to viewport clipping unless a subclass overrides this.
         Return Rhino.Geometry.BoundingBox.Empty
@@ -43,7 +43,7 @@ Namespace Grasshopper.Kernel
 
     End Sub
 
-    Public Property Hidden() As Boolean
+    Public Property Hidden() As Boolean Implements IGH_PreviewObject.Hidden
       Get
         Return False
       End Get
@@ -53,7 +53,7 @@ Namespace Grasshopper.Kernel
     End Property
 
     <Description("Should be set to True if the script can handle previews")> _
-    Public ReadOnly Property IsPreviewCapable() As Boolean
+    Public ReadOnly Property IsPreviewCapable() As Boolean Implements IGH_PreviewObject.IsPreviewCapable
       Get
         Return True
       End Get

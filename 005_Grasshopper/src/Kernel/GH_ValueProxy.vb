@@ -40,7 +40,7 @@ Namespace Grasshopper.Kernel
       End Set
     End Property
 
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements IGH_ValueProxy.ToString
       ' A Nothing value formats as an empty string.
       Return [String].Format("{0}", Me.m_Value)
     End Function

@@ -83,15 +83,13 @@ namespace Rhino.Runtime.Code.Environments
     /// </summary>
     public override bool DeleteEnviron(NuGetEnviron environ) => false;
 
+    /// <summary>
+    /// A directive names one package as "PackageName, 1.2.3" (the version is optional).
+    /// </summary>
     public override IEnumerable<PackageSpecDirective> GetDirectives(string directiveText)
     {
-      var specs = directiveText.Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries)
-                               .Select(s => s.Trim())
-                               .Where(s => s.Length > 0)
-                               .Select(s => (PackageSpec)new NuGetPackageSpec(s))
-                               .ToArray();
-      if (specs.Length > 0)
-        yield return CreateDirectiveOfFamily(specs, directiveText);
+      if (!string.IsNullOrWhiteSpace(directiveText))
+        yield return CreateDirectiveOfFamily(new PackageSpec[] { new NuGetPackageSpec(directiveText.Trim()) }, directiveText);
     }
 
     public override IEnumerable<PackageSpecDirective> GetDirectives(IEnumerable<IPackageInfo> pkgInfos)

@@ -64,6 +64,9 @@ namespace Rhino.Runtime.Code.Languages
       Condition = condition;
     }
 
+    /// <summary>Adds a spec to the set.</summary>
+    public void Add(LanguageSpec spec) => m_specs.Add(spec);
+
     /// <summary>Gets the specs.</summary>
     /// <returns>The specs</returns>
     public IEnumerable<LanguageSpec> GetSpecs()

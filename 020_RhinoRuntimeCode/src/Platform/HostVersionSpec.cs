@@ -14,6 +14,8 @@ namespace Rhino.Runtime.Code.Platform {
     protected HostVersionSpec() { }
 
     public HostVersionSpec(int major) : base(major) { }
+    public HostVersionSpec(uint major) : base((int)major) { }
+    public HostVersionSpec(uint major, uint minor) : base((int)major, (int)minor) { }
     public HostVersionSpec(int major, int minor) : base(major, minor) { }
     public HostVersionSpec(int major, int minor, string prerelease) : base(major, minor, prerelease) { }
     public HostVersionSpec(int major, int minor, int patch) : base(major, minor, patch) { }

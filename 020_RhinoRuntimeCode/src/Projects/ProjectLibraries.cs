@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using Rhino.Runtime.Code.Languages;
 using Rhino.Runtime.Code.Serialization;
@@ -38,6 +39,17 @@ namespace Rhino.Runtime.Code.Projects
     {
       
     }
+
+    /// <summary>
+    /// The libraries as a project file keeps them. A library keeps its own location (stored
+    /// libraries name their site), so the set is copied as it is.
+    /// </summary>
+    public ProjectLibraries ToRelativeLibraries(Uri projectUri) => new ProjectLibraries(this);
+
+    /// <summary>
+    /// The libraries of a project file read back; see <see cref="ToRelativeLibraries"/>.
+    /// </summary>
+    public ProjectLibraries ToAbsoluteLibraries(Uri projectUri) => new ProjectLibraries(this);
 
     protected override void OnSetChanged(
       LibrarySet<ILanguageLibrary>.EventArgs args

@@ -77,6 +77,11 @@ namespace Rhino.Runtime.Code.Projects
       BuildVersion = ResetBuildVersion();
     }
 
+    public ProjectVersion(uint major, uint minor, uint patch, string prerelease, uint build)
+      : this((int)major, (int)minor, (int)patch, prerelease, (int)build)
+    {
+    }
+
     public ProjectVersion(string version) : base(version)
     {
       // The parsed string must give a non-negative Minor.

@@ -209,8 +209,8 @@ namespace Rhino.Runtime.Code.Storage
             var path = str.ToNormPath();
             // Every separator becomes '/', so on Windows "C:\a\b" becomes "C:/a/b", which Uri
             // parses as an implicit file path.
-            path = path.Replace(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar);
-            if (path.StartsWith(Path.AltDirectorySeparatorChar.ToString()))
+            path = path.Replace(Path.DirectorySeparatorChar, '/');
+            if (path.StartsWith("/"))
                 path = FileUriPrefix + path;
 
             if (Uri.TryCreate(path, kind, out var uri))

@@ -388,8 +388,17 @@ public sealed class RCE
     }
     catch (ExecuteException ex)
     {
-      var error = ex.InnerException ?? ex;
-      diagnostics.Add(new Diagnostic(error.GetType().Name, DiagnosticSeverity.Error, error.Message, ex.Trace?.Reference, error));
+      // A build error reaches here wrapped: its diagnosis names the lines at fault.
+      var inner = ex.InnerException;
+      while (inner is not null and not CompileException)
+        inner = inner.InnerException;
+      if (inner is CompileException compile)
+        diagnostics.AddRange(compile.Diagnosis);
+      else
+      {
+        var error = ex.InnerException ?? ex;
+        diagnostics.Add(new Diagnostic(error.GetType().Name, DiagnosticSeverity.Error, error.Message, ex.Trace?.Reference, error));
+      }
     }
     catch (Exception ex)
     {

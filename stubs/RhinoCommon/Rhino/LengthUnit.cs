@@ -29,6 +29,7 @@ namespace Rhino
     public UnitSystem UnitSystem => m_system;
     public double MetersPerUnit => m_meters;
     public string Name => m_name ?? m_system.ToString();
+    public UnitSystem ToUnitSystem(out double metersPerUnit) { metersPerUnit = m_meters; return m_system; }
     public bool IsSet => m_system != UnitSystem.Unset && m_system != UnitSystem.None;
 
     /// <summary>The factor that converts lengths in one unit to the other (1 when either has no size).</summary>

@@ -12,6 +12,17 @@ namespace Rhino
     readonly Dictionary<string, PersistentSettings> m_children = new Dictionary<string, PersistentSettings>(StringComparer.OrdinalIgnoreCase);
 
     public PersistentSettings() { }
+    static readonly Dictionary<Guid, PersistentSettings> s_unloaded_plugins = new Dictionary<Guid, PersistentSettings>();
+    /// <summary>The settings of the plug-in with the id: its own when loaded, else kept for the session.</summary>
+    public static PersistentSettings FromPlugInId(Guid pluginId)
+    {
+      var plugin = PlugIns.PlugIn.Find(pluginId);
+      if (plugin != null) return plugin.Settings;
+      if (!s_unloaded_plugins.TryGetValue(pluginId, out var s)) s_unloaded_plugins[pluginId] = s = new PersistentSettings();
+      return s;
+    }
+    /// <summary>The application's own settings.</summary>
+    public static PersistentSettings RhinoAppSettings { get; } = new PersistentSettings();
 
     public PersistentSettings AddChild(string key)
     {

@@ -45,6 +45,10 @@ namespace Rhino
     public static void WriteLine(string message) { Console.WriteLine(message); }
     public static void WriteLine(string format, params object[] args) { Console.WriteLine(format, args); }
 
+    /// <summary>Raised when application settings change.</summary>
+    public static event EventHandler AppSettingsChanged;
+    internal static void OnAppSettingsChanged() { AppSettingsChanged?.Invoke(null, EventArgs.Empty); }
+
     /// <summary>Runs typed command lines; set by the host program.</summary>
     internal static Func<string, bool> ScriptRunner;
     /// <summary>Runs a macro (command names and the items for their prompts) through the host.</summary>

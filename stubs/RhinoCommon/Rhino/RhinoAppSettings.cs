@@ -7,6 +7,17 @@ namespace Rhino
   {
     static readonly Dictionary<string, string> s_values = new Dictionary<string, string>();
 
+    static readonly PersistentSettings s_root = new PersistentSettings();
+    public static PersistentSettings AddChild(string key) { return s_root.AddChild(key); }
+    public static bool ContainsKey(string key) { return s_root.ContainsKey(key); }
+    public static bool GetBool(string key, bool defaultValue) { return s_root.GetBool(key, defaultValue); }
+    public static void SetBool(string key, bool value) { s_root.SetBool(key, value); }
+    public static int GetInteger(string key, int defaultValue) { return s_root.GetInteger(key, defaultValue); }
+    public static void SetInteger(string key, int value) { s_root.SetInteger(key, value); }
+    public static double GetDouble(string key, double defaultValue) { return s_root.GetDouble(key, defaultValue); }
+    public static void SetDouble(string key, double value) { s_root.SetDouble(key, value); }
+    public static uint GetUnsignedInteger(string key, uint defaultValue) { return s_root.GetUnsignedInteger(key, defaultValue); }
+    public static void HideSettingFromUserInterface(string key) { }
     public static string GetString(string name, string defaultValue)
     {
       lock (s_values) return s_values.TryGetValue(name, out var value) && value != null ? value : defaultValue;

@@ -170,6 +170,7 @@ namespace Rhino
       public Render.TextureMapping NewMapping { get; }
     }
     public static event System.EventHandler<TextureMappingEventArgs> TextureMappingEvent;
+    public static event System.EventHandler<DocObjects.RhinoObjectEventArgs> PurgeRhinoObject;
     public static event System.EventHandler<DocObjects.RhinoTransformObjectsEventArgs> BeforeTransformObjects;
     public static event System.EventHandler<DocObjects.RhinoAfterTransformObjectsEventArgs> AfterTransformObjects;
     public static event System.EventHandler<DocumentOpenEventArgs> BeginOpenDocument;

@@ -3,15 +3,6 @@ using System.Collections.Generic;
 
 namespace Commands.Commands.ImportExportSettings
 {
-  /// <summary>
-  /// A step applied to a copied settings file once it is at its destination; Resolve returns
-  /// whether that step succeeded.
-  /// </summary>
-  public interface ICopyInstruction
-  {
-    public bool Resolve(string dest);
-  }
-
   public record struct ExternalFileCopy(string Path) : ICopyInstruction
   {
     public readonly bool Resolve(string _)

@@ -33,7 +33,7 @@ namespace Commands.UI.EdgeAnalysis
       // Seeded from application settings so a new document starts with the last choice made.
       m_ShowEdges = ApplicationSettings.EdgeAnalysisSettings.ShowEdges;
       m_ShowEdgeColor = ApplicationSettings.EdgeAnalysisSettings.ShowEdgeColor.ToEto();
-      Display.AnalysisDisplayPanel.RedrawAllDocuments();
+      AnalysisDisplayPanel.RedrawAllDocuments();
     }
 
     public uint DocumentSerialNumber
@@ -51,7 +51,7 @@ namespace Commands.UI.EdgeAnalysis
           m_ShowEdgeColor = value;
           ApplicationSettings.EdgeAnalysisSettings.ShowEdgeColor = m_ShowEdgeColor.ToSystemDrawing();
           RaisePropertyChanged(nameof(ShowEdgeColor));
-          Display.AnalysisDisplayPanel.RedrawAllDocuments();
+          AnalysisDisplayPanel.RedrawAllDocuments();
         }
       }
     }
@@ -70,7 +70,7 @@ namespace Commands.UI.EdgeAnalysis
             ApplicationSettings.EdgeAnalysisSettings.ShowEdges = m_ShowEdges = value;
             RaisePropertyChanged(nameof(ShowEdges));
             RaisePropertyChanged(nameof(ShowEdgesEnabled));
-            Display.AnalysisDisplayPanel.RedrawAllDocuments();
+            AnalysisDisplayPanel.RedrawAllDocuments();
           }
         }
       }

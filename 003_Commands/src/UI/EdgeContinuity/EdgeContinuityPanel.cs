@@ -141,7 +141,7 @@ namespace Commands.UI.EdgeContinuity
         Orientation = Orientation.Horizontal,
         VerticalContentAlignment = VerticalAlignment.Top,
         Spacing = 4,
-        Padding = new Padding(5, 5, paddingRight: 10, 5),
+        Padding = new Padding(5, 5, 10, 5),
         Items =
         {
           {topRowLayout, true },

@@ -316,7 +316,7 @@ namespace Commands.UI.EdgeContinuity
 
     void RedrawViews()
     {
-      Display.AnalysisDisplayPanel.RedrawAllDocuments();
+      AnalysisDisplayPanel.RedrawAllDocuments();
     }
   }
 }

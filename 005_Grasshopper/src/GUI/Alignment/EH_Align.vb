@@ -2,7 +2,7 @@ Namespace Grasshopper.GUI.Alignment
 ''' <summary>
 ''' None is 0, so an unset EH_Align field reads as None.
 ''' </summary>
-Public Enum EH_Align
+Public Enum GH_Align
     None
     Left
     Right

@@ -2,7 +2,7 @@ Namespace Grasshopper.GUI.Alignment
 ''' <summary>
 ''' None is 0, the value of an uninitialised field.
 ''' </summary>
-Public Enum EH_Distribute
+Public Enum GH_Distribute
     None
     Vertical
     Horizontal

@@ -1,6 +1,6 @@
 Namespace Grasshopper.GUI.Canvas
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Class EH_Canvas
+Partial Class GH_Canvas
     Inherits System.Windows.Forms.UserControl
 
     'UserControl overrides dispose to clean up the component list.
@@ -9,6 +9,10 @@ Partial Class EH_Canvas
         Try
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
+            End If
+            If disposing Then
+                m_canvases.Remove(Me)
+                Instances.OnCanvasDestroyed(Me)
             End If
         Finally
             MyBase.Dispose(disposing)
@@ -25,12 +29,12 @@ Partial Class EH_Canvas
     Private Sub InitializeComponent()
         Me.SuspendLayout()
         '
-        'EH_Canvas
+        'GH_Canvas
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.DoubleBuffered = True
-        Me.Name = "EH_Canvas"
+        Me.Name = "GH_Canvas"
         Me.Size = New System.Drawing.Size(372, 252)
         Me.ResumeLayout(False)
 

@@ -16,28 +16,28 @@ Imports Grasshopper.Kernel.Components
 Imports Grasshopper.Plugin
 
 Namespace Grasshopper.GUI.Canvas
-    Public Class EH_Canvas
+    Partial Public Class GH_Canvas
         Inherits System.Windows.Forms.UserControl
 
 #Region "Member variables"
 
         'View related
-        Protected m_Viewport As New EH_Viewport(New Point(20, 20))
+        Protected m_Viewport As New GH_Viewport(New Point(20, 20))
         ''' <summary>
         ''' This is created during field initialisation, before InitializeComponent and before any
         ''' buffer exists.
         ''' </summary>
-        Protected m_Painter As New EH_Painter(Me)
+        Protected m_Painter As New GH_Painter(Me)
 
         'Canvas related
-        Protected m_Widgets As New List(Of IEH_CanvasWidget)
+        Protected m_Widgets As New List(Of IGH_Widget)
         ''' <summary>
         ''' At most one interaction, one widget and one object hold capture at a time. Input
         ''' handlers ask them in that order before anything else.
         ''' </summary>
-        Protected m_ActiveWidget As IEH_CanvasWidget
-        Protected m_Interaction As IEH_MouseInteraction
-        Protected m_ActiveObject As IEH_DefinitionObject
+        Protected m_ActiveWidget As IGH_Widget
+        Protected m_Interaction As IGH_MouseInteraction
+        Protected m_ActiveObject As IGH_ResponsiveObject
 
         'Double buffer unit
         Protected m_Buffer As Drawing.BufferedGraphicsContext
@@ -52,9 +52,8 @@ Namespace Grasshopper.GUI.Canvas
 
 #Region "Events"
 
-        Public Event ViewportChanged As ViewportChangedEventHandler
-
-        Public Delegate Sub ViewportChangedEventHandler(ByVal sender As EH_Canvas, ByVal VP As EH_Viewport)
+        Public Event ViewportChanged(ByVal sender As Object, ByVal e As GH_CanvasViewportChangedEventArgs)
+        Public Event ModifiersChanged(ByVal sender As Object, ByVal e As EventArgs)
 
 #End Region
 
@@ -71,9 +70,12 @@ Namespace Grasshopper.GUI.Canvas
             SetStyle(ControlStyles.OptimizedDoubleBuffer, False)
 
             RecreateWidgetList()
+            m_Tooltip.Target = Me
+            m_canvases.Add(Me)
+            Instances.OnCanvasCreated(Me)
         End Sub
 
-        Public ReadOnly Property Widgets() As List(Of IEH_CanvasWidget)
+        Public ReadOnly Property Widgets() As List(Of IGH_Widget)
             Get
                 Return m_Widgets
             End Get
@@ -85,62 +87,30 @@ Namespace Grasshopper.GUI.Canvas
         ''' </summary>
         Public Sub RecreateWidgetList()
             If (m_Widgets Is Nothing) Then
-                m_Widgets = New List(Of IEH_CanvasWidget)
+                m_Widgets = New List(Of IGH_Widget)
             Else
                 m_Widgets.Clear()
             End If
 
             ' The compass is added before the align widget, so it renders underneath and is
             ' offered mouse-downs first.
-            Dim w_compass As New EH_CompassWidget()
-            w_compass.ReadSettings(EH_InstanceServer.SettingsServer)
-            m_Widgets.Add(w_compass)
 
-            Dim w_align As New EH_AlignWidget()
-            w_align.ReadSettings(EH_InstanceServer.SettingsServer)
+            Dim w_align As New GH_AlignWidget()
             m_Widgets.Add(w_align)
 
             ClaimAllWidgets()
         End Sub
 
         Public Sub ClaimAllWidgets()
-            For Each w As IEH_CanvasWidget In m_Widgets
+            For Each w As IGH_Widget In m_Widgets
                 w.Owner = Me
             Next
         End Sub
 
-        ''' <summary>
-        ''' This writes every widget in the list, including widgets added through ActiveWidget.
-        ''' </summary>
-        Public Sub StoreAllPersistentWidgetSettings()
-            For Each w As IEH_CanvasWidget In Me.Widgets
-                w.WriteSettings(EH_InstanceServer.SettingsServer)
-            Next
-        End Sub
 
-        Public Sub ShowNavigationPane()
-            If (EH_InstanceServer.ActiveDefinition Is Nothing) Then Return
 
-            ' NavPaneSize defaults to 350 and is passed on as the pane's maximum size.
-            Dim max_size As Integer = EH_InstanceServer.SettingsServer.GetValue("NavPaneSize", 350)
-            Dim nav_pane As New EH_NavigationPane()
-            If (Not nav_pane.CreateGraphics(EH_InstanceServer.ActiveDefinition, max_size)) Then Return
-
-            ' The dialog is modeless and owned by the parent form.
-            Dim window As New EH_NavigationPaneDialog()
-            window.Canvas = Me
-            window.Pane = nav_pane
-            EH_WindowsFormUtil.CenterFormOnCursor(window, True)
-            window.Show(FindForm())
-        End Sub
-
-        ''' <summary>
-        ''' The viewport is copied into the active definition before the event is raised, so
-        ''' listeners see both in agreement.
-        ''' </summary>
         Public Sub OnViewportChanged()
-            EH_InstanceServer.DefinitionServer.CopyViewportDataToActiveDefinition()
-            RaiseEvent ViewportChanged(Me, m_Viewport)
+            RaiseEvent ViewportChanged(Me, New GH_CanvasViewportChangedEventArgs(Me))
         End Sub
 
 #Region "Paint events"
@@ -152,7 +122,7 @@ Namespace Grasshopper.GUI.Canvas
         Protected Overrides Sub OnPaintBackground(ByVal e As System.Windows.Forms.PaintEventArgs)
         End Sub
 
-        Private Sub EH_Canvas_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+        Private Sub GH_Canvas_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
             ' Paint never draws anything itself. It copies the buffer filled by Regen, and does
             ' nothing while there is no buffer, for example during a hi-res export.
             If (m_Buffer Is Nothing) Then Return
@@ -161,7 +131,7 @@ Namespace Grasshopper.GUI.Canvas
             m_BufferGraphics.Render()
         End Sub
 
-        Private Sub EH_Canvas_SizeChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.SizeChanged
+        Private Sub GH_Canvas_SizeChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.SizeChanged
             ' Regen compares the buffer size with the client size, so a resize recreates the
             ' buffer.
             Regen()
@@ -177,19 +147,19 @@ Namespace Grasshopper.GUI.Canvas
             End Get
         End Property
 
-        Public ReadOnly Property Painter() As EH_Painter
+        Public ReadOnly Property Painter() As GH_Painter
             Get
                 Return m_Painter
             End Get
         End Property
 
-        Public ReadOnly Property Viewport() As EH_Viewport
+        Public ReadOnly Property Viewport() As GH_Viewport
             Get
                 Return m_Viewport
             End Get
         End Property
 
-        Public ReadOnly Property AllWidgets() As List(Of IEH_CanvasWidget)
+        Public ReadOnly Property AllWidgets() As List(Of IGH_Widget)
             Get
                 Return m_Widgets
             End Get
@@ -213,11 +183,11 @@ Namespace Grasshopper.GUI.Canvas
             End Get
         End Property
 
-        Public Property ActiveInteraction() As IEH_MouseInteraction
+        Public Property ActiveInteraction() As IGH_MouseInteraction
             Get
                 Return m_Interaction
             End Get
-            Set(ByVal value As IEH_MouseInteraction)
+            Set(ByVal value As IGH_MouseInteraction)
                 ' The previous interaction is always destroyed before being replaced, and the
                 ' canvas is redrawn on every change, including a change to Nothing.
                 If (Not m_Interaction Is Nothing) Then m_Interaction.Destroy()
@@ -226,11 +196,11 @@ Namespace Grasshopper.GUI.Canvas
             End Set
         End Property
 
-        Public Property ActiveWidget() As IEH_CanvasWidget
+        Public Property ActiveWidget() As IGH_Widget
             Get
                 Return m_ActiveWidget
             End Get
-            Set(ByVal value As IEH_CanvasWidget)
+            Set(ByVal value As IGH_Widget)
                 m_ActiveWidget = value
 
                 ' A widget becomes part of m_Widgets the first time it is activated, and it is
@@ -244,11 +214,11 @@ Namespace Grasshopper.GUI.Canvas
             End Set
         End Property
 
-        Public Property ActiveObject() As IEH_DefinitionObject
+        Public Property ActiveObject() As IGH_ResponsiveObject
             Get
                 Return m_ActiveObject
             End Get
-            Set(ByVal value As IEH_DefinitionObject)
+            Set(ByVal value As IGH_ResponsiveObject)
                 m_ActiveObject = value
             End Set
         End Property
@@ -257,12 +227,12 @@ Namespace Grasshopper.GUI.Canvas
 
 #Region "Private methods"
 
-        Protected Function RecreateBuffer() As EH_DoubleBufferResult
+        Protected Function RecreateBuffer() As GH_DoubleBufferResult
             ' A new buffer Graphics starts with an identity transform, so on success the viewport
             ' is resized to the client area and its projection reapplied. Other results leave
             ' m_Graphics and the viewport untouched.
-            Select Case (EH_DoubleBuffer.Create(Me, m_BufferGraphics, m_Buffer, Me.ClientRectangle))
-                Case EH_DoubleBufferResult.Success
+            Select Case (GH_DoubleBuffer.Create(Me, m_BufferGraphics, m_Buffer, Me.ClientRectangle))
+                Case GH_DoubleBufferResult.Success
                     m_Graphics = m_BufferGraphics.Graphics
                     m_Viewport.Width = Me.ClientRectangle.Width
                     m_Viewport.Height = Me.ClientRectangle.Height
@@ -272,11 +242,11 @@ Namespace Grasshopper.GUI.Canvas
                     ' every resize.
                     OnViewportChanged()
 
-                    Return EH_DoubleBufferResult.Success
-                Case EH_DoubleBufferResult.Failure
-                    Return EH_DoubleBufferResult.Failure
-                Case EH_DoubleBufferResult.InvalidClientArea
-                    Return EH_DoubleBufferResult.InvalidClientArea
+                    Return GH_DoubleBufferResult.Success
+                Case GH_DoubleBufferResult.Failure
+                    Return GH_DoubleBufferResult.Failure
+                Case GH_DoubleBufferResult.InvalidClientArea
+                    Return GH_DoubleBufferResult.InvalidClientArea
             End Select
         End Function
 
@@ -373,12 +343,12 @@ Namespace Grasshopper.GUI.Canvas
             If size_override.Height < 5 Then Return False
             ' Both Ifs are on one line. The buffer is created only when none exists, and a failed
             ' creation aborts this Regen.
-            If m_Buffer Is Nothing Then If RecreateBuffer() <> EH_DoubleBufferResult.Success Then Return False
+            If m_Buffer Is Nothing Then If RecreateBuffer() <> GH_DoubleBufferResult.Success Then Return False
             If m_BufferGraphics Is Nothing Then Return False
             ' The buffer is rebuilt whenever the visible clip size differs from the requested
             ' size.
             If (m_Graphics.VisibleClipBounds.Size <> size_override) Then
-                If RecreateBuffer() <> EH_DoubleBufferResult.Success Then Return False
+                If RecreateBuffer() <> GH_DoubleBufferResult.Success Then Return False
             End If
             If m_Buffer Is Nothing Then Return False
             If m_BufferGraphics Is Nothing Then Return False
@@ -386,6 +356,7 @@ Namespace Grasshopper.GUI.Canvas
             m_Graphics = m_BufferGraphics.Graphics
 
             If Viewport Is Nothing Then Return False
+            m_fadeZoom = Viewport.Zoom
             ' The projection is reapplied on every Regen so that pan and zoom changes take effect.
             Viewport.ComputeProjection()
             Viewport.ApplyProjection(m_Graphics)
@@ -415,18 +386,15 @@ Namespace Grasshopper.GUI.Canvas
         End Function
 
         Public Function Regen_DrawMiddleGround() As Boolean
-            ' Returns True even without a server, so the pipeline still finishes and refreshes the
-            ' screen.
-            If EH_InstanceServer.DefinitionServer Is Nothing Then Return True
-            If EH_InstanceServer.DefinitionServer.IsActiveDefinition Then
-                ' The channels are painted in this order, so Objects covers First and Overlay
-                ' covers both.
-                m_Painter.DrawMiddleGround(EH_InstanceServer.DefinitionServer.ActiveDefinition, EH_CanvasChannel.First)
-                m_Painter.DrawMiddleGround(EH_InstanceServer.DefinitionServer.ActiveDefinition, EH_CanvasChannel.Objects)
-                m_Painter.DrawMiddleGround(EH_InstanceServer.DefinitionServer.ActiveDefinition, EH_CanvasChannel.Overlay)
+            If IsDocument Then
+                ' The channels are painted in order, so later channels cover earlier ones.
+                For channel As Integer = GH_CanvasChannel.First To GH_CanvasChannel.Last
+                    m_Painter.DrawMiddleGround(Document, CType(channel, GH_CanvasChannel))
+                Next
             Else
-                m_Painter.DrawNoDefinitionMessage()
+                m_Painter.DrawNoDocumentMessage()
             End If
+            RaiseEvent CanvasPostPaintObjects(Me)
 
             Return True
         End Function
@@ -435,13 +403,14 @@ Namespace Grasshopper.GUI.Canvas
             If m_Widgets Is Nothing Then Return True
 
             ' Widgets render in list order, so later widgets paint over earlier ones.
-            For Each widget As IEH_CanvasWidget In m_Widgets
+            For Each widget As IGH_Widget In m_Widgets
                 widget.Render(Me)
             Next
+            RaiseEvent CanvasPostPaintWidgets(Me)
 
             ' This block is drawn in screen pixels whenever solutions are disabled, for example
             ' after an Examine drop, and it ignores pan and zoom.
-            If (Not EH_Definition.EnableSolutions) Then
+            If (Not GH_Document.EnableSolutions) Then
                 Dim mxCache As Drawing2D.Matrix = Graphics.Transform
                 Graphics.ResetTransform()
                 Graphics.SmoothingMode = Drawing2D.SmoothingMode.None
@@ -472,26 +441,12 @@ Namespace Grasshopper.GUI.Canvas
 
 #Region "HighDef output"
 
-        ''' <summary>
-        ''' Creates a navigation pane for the current canvas with a given maximum dimension.
-        ''' </summary>
-        ''' <param name="max_dim"></param>
-        ''' <returns></returns>
-        Public Function CreateNavPane(ByVal max_dim As Integer) As EH_NavigationPane
-            Dim pane As New EH_NavigationPane()
-
-            If (pane.CreateGraphics(Grasshopper.Plugin.EH_InstanceServer.ActiveDefinition, max_dim)) Then
-                Return pane
-            Else
-                Return Nothing
-            End If
-        End Function
 
         ''' <summary>
         ''' One piece of a tiled export. coordinate holds the column (X) and row (Y) within the tile
         ''' grid.
         ''' </summary>
-        Public Class EH_ImageTile
+        Public Class GH_ImageTile
             Public image As Bitmap
             Public coordinate As Point
 
@@ -503,20 +458,11 @@ Namespace Grasshopper.GUI.Canvas
             End Sub
         End Class
 
-        ''' <summary>
-        ''' Generates a high resolution image tile for a component selection.
-        ''' </summary>
-        ''' <param name="def"></param>
-        ''' <param name="zoom_factor"></param>
-        ''' <param name="backcolour"></param>
-        ''' <returns></returns>
-        ''' <remarks></remarks>
-        Public Function GenerateHiResImage(ByVal def As Grasshopper.Kernel.EH_Definition, ByVal zoom_factor As Single, ByVal backcolour As Color, ByVal tilesize As Size) As List(Of EH_ImageTile)
-            ' def must not be Nothing; its Objects list is read directly.
-            Return GenerateHiResImage(def.Objects, zoom_factor, backcolour, tilesize)
+        Public Function GenerateHiResImage(ByVal def As GH_Document, ByVal zoom_factor As Single, ByVal backcolour As Color, ByVal tilesize As Size) As List(Of GH_ImageTile)
+            Return GenerateHiResImage(New List(Of IGH_DocumentObject)(def.Objects), zoom_factor, backcolour, tilesize)
         End Function
 
-        Public Function GenerateHiResImage(ByVal objs As List(Of IEH_DefinitionObject), ByVal zoom_factor As Single, ByVal backcolour As Color, ByVal tilesize As Size) As List(Of EH_ImageTile)
+        Public Function GenerateHiResImage(ByVal objs As List(Of IGH_DocumentObject), ByVal zoom_factor As Single, ByVal backcolour As Color, ByVal tilesize As Size) As List(Of GH_ImageTile)
             ' Both a null list and an empty list return Nothing, not an empty list.
             If objs Is Nothing Then Return Nothing
             If objs.Count = 0 Then Return Nothing
@@ -533,13 +479,13 @@ Namespace Grasshopper.GUI.Canvas
             total_bounds.Y = total_bounds.Y * zoom_factor
             total_bounds.Width = total_bounds.Width * zoom_factor
             total_bounds.Height = total_bounds.Height * zoom_factor
-            Dim total_rec As Rectangle = EH_Convert.ToRectangle(total_bounds)
+            Dim total_rec As Rectangle = GH_Convert.ToRectangle(total_bounds)
             ' Adds a 20 px margin on every side, so the width and height each grow by 40 before
             ' rounding.
             total_rec.Inflate(20, 20)
             total_rec = RoundBox(total_rec, tilesize)
 
-            Dim all_tiles As New List(Of EH_ImageTile)
+            Dim all_tiles As New List(Of GH_ImageTile)
             ' The loop runs column by column and exits when the remaining width reaches zero, so
             ' the last column may be narrower. Example: a 2500 px wide box with 1000 px tiles
             ' gives widths 1000, 1000 and 500. At ic = 3 the width would be -500, so the loop
@@ -554,7 +500,7 @@ Namespace Grasshopper.GUI.Canvas
                     Dim h As Integer = Math.Min(tilesize.Height, total_rec.Bottom - y0)
                     If h <= 0 Then Exit For
 
-                    Dim tile_vp As New EH_Viewport(Viewport)
+                    Dim tile_vp As New GH_Viewport(Viewport)
                     tile_vp.Width = w
                     tile_vp.Height = h
                     ' Each tile sets its own size, zoom and translation, so the bitmap's top-left
@@ -572,7 +518,7 @@ Namespace Grasshopper.GUI.Canvas
                     If (tile Is Nothing) Then Continue For
 
                     ' The coordinate is the column and row index of the tile, not a pixel offset.
-                    all_tiles.Add(New EH_ImageTile(tile, New Point(ic, ir)))
+                    all_tiles.Add(New GH_ImageTile(tile, New Point(ic, ir)))
                 Next
             Next
 
@@ -617,10 +563,10 @@ Namespace Grasshopper.GUI.Canvas
             Return box
         End Function
 
-        Public Function GenerateHiResImage(ByVal vp As EH_Viewport, ByVal bg As Color) As Bitmap
+        Public Function GenerateHiResImage(ByVal vp As GH_Viewport, ByVal bg As Color) As Bitmap
             ' The live viewport is kept here so the Finally block can put it back, whether drawing
             ' succeeds or throws.
-            Dim myvp As EH_Viewport = Viewport
+            Dim myvp As GH_Viewport = Viewport
 
             Dim output As Bitmap
 
@@ -675,12 +621,13 @@ Namespace Grasshopper.GUI.Canvas
 
         Private Sub Canvas_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
             Try
+                If (e.KeyCode = Keys.ShiftKey OrElse e.KeyCode = Keys.ControlKey OrElse e.KeyCode = Keys.Menu) Then RaiseEvent ModifiersChanged(Me, EventArgs.Empty)
                 If (KeyDown_Interaction(e)) Then Return
                 If (KeyDown_ActiveWidget(e)) Then Return
                 If (KeyDown_ActiveObject(e)) Then Return
 
                 'When no objects selected, move all objects
-                If (EH_InstanceServer.ActiveDefinition IsNot Nothing) Then
+                If (Document IsNot Nothing) Then
                     If (e.Alt) Then
                         ' Alt+arrow nudges the whole definition: Alt alone moves by 1, Alt+Ctrl by
                         ' 5, Alt+Shift by 10, and Alt+Ctrl+Shift by 20.
@@ -695,16 +642,16 @@ Namespace Grasshopper.GUI.Canvas
 
                         Select Case e.KeyCode
                             Case Keys.Up
-                                EH_InstanceServer.ActiveDefinition.TranslateObjects(New Size(0, -key_val), True)
+                                Document.TranslateObjects(New Size(0, -key_val), True)
                                 Regen()
                             Case Keys.Down
-                                EH_InstanceServer.ActiveDefinition.TranslateObjects(New Size(0, key_val), True)
+                                Document.TranslateObjects(New Size(0, key_val), True)
                                 Regen()
                             Case Keys.Left
-                                EH_InstanceServer.ActiveDefinition.TranslateObjects(New Size(-key_val, 0), True)
+                                Document.TranslateObjects(New Size(-key_val, 0), True)
                                 Regen()
                             Case Keys.Right
-                                EH_InstanceServer.ActiveDefinition.TranslateObjects(New Size(key_val, 0), True)
+                                Document.TranslateObjects(New Size(key_val, 0), True)
                                 Regen()
                             Case Else
                                 'Do nothing!
@@ -713,8 +660,7 @@ Namespace Grasshopper.GUI.Canvas
                 End If
 
             Catch ex As Exception
-                EH_LogServer.AddMessage("An error occured during EH_Canvas::KeyDown()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
-                ASSERT(New Guid("{B060A308-E70E-4211-BC80-3C1789408CD9}"), "An error occured during EH_Canvas::KeyDown()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+                ASSERT(New Guid("{B060A308-E70E-4211-BC80-3C1789408CD9}"), "An error occured during GH_Canvas::KeyDown()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
             End Try
         End Sub
 
@@ -725,9 +671,9 @@ Namespace Grasshopper.GUI.Canvas
             ' HandledButNoCaptureRequired consume the key and also end capture. Any other response
             ' returns False, the default value.
             Select Case (ActiveInteraction.RespondToKeyDown(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     ActiveInteraction = Nothing
                     Return True
             End Select
@@ -737,9 +683,9 @@ Namespace Grasshopper.GUI.Canvas
             If (ActiveWidget Is Nothing) Then Return False
 
             Select Case (ActiveWidget.RespondToKeyDown(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     ActiveWidget = Nothing
                     Return True
             End Select
@@ -749,9 +695,9 @@ Namespace Grasshopper.GUI.Canvas
             If (ActiveObject Is Nothing) Then Return False
 
             Select Case (ActiveObject.RespondToKeyDown(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     ActiveObject = Nothing
                     Return True
             End Select
@@ -759,12 +705,12 @@ Namespace Grasshopper.GUI.Canvas
 
         Private Sub Canvas_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyUp
             Try
+                If (e.KeyCode = Keys.ShiftKey OrElse e.KeyCode = Keys.ControlKey OrElse e.KeyCode = Keys.Menu) Then RaiseEvent ModifiersChanged(Me, EventArgs.Empty)
                 If (KeyUp_Interaction(e)) Then Return
                 If (KeyUp_ActiveWidget(e)) Then Return
                 If (KeyUp_ActiveObject(e)) Then Return
             Catch ex As Exception
-                EH_LogServer.AddMessage("An error occured during EH_Canvas::KeyUp()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
-                ASSERT(New Guid("{B18D9669-F22F-41df-98C1-F2228764747D}"), "An error occured during EH_Canvas::KeyUp()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+                ASSERT(New Guid("{B18D9669-F22F-41df-98C1-F2228764747D}"), "An error occured during GH_Canvas::KeyUp()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
             End Try
         End Sub
 
@@ -772,9 +718,9 @@ Namespace Grasshopper.GUI.Canvas
             If (ActiveInteraction Is Nothing) Then Return False
 
             Select Case (ActiveInteraction.RespondToKeyUp(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     ActiveInteraction = Nothing
                     Return True
             End Select
@@ -784,9 +730,9 @@ Namespace Grasshopper.GUI.Canvas
             If (ActiveWidget Is Nothing) Then Return False
 
             Select Case (ActiveWidget.RespondToKeyUp(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     ActiveWidget = Nothing
                     Return True
             End Select
@@ -796,9 +742,9 @@ Namespace Grasshopper.GUI.Canvas
             If (ActiveObject Is Nothing) Then Return False
 
             Select Case (ActiveObject.RespondToKeyUp(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     ActiveObject = Nothing
                     Return True
             End Select
@@ -808,11 +754,8 @@ Namespace Grasshopper.GUI.Canvas
             Try
                 ' Only a tooltip owned by this canvas is cleared, so tooltips from other controls
                 ' survive.
-                m_TooltipTracker.Stop()
-                If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
             Catch ex As Exception
-                EH_LogServer.AddMessage("An error occured during EH_Canvas::MouseLeave()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
-                ASSERT(New Guid("{7592AED7-0513-45e2-95D6-0B14507EB7DA}"), "An error occured during EH_Canvas::MouseLeave()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+                ASSERT(New Guid("{7592AED7-0513-45e2-95D6-0B14507EB7DA}"), "An error occured during GH_Canvas::MouseLeave()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
             End Try
         End Sub
 
@@ -824,7 +767,7 @@ Namespace Grasshopper.GUI.Canvas
                 Try
                     Dim src As String = e.Data.GetData(DataFormats.Text)
                     Dim uuid As New Guid(src)
-                    Dim obj As IEH_DefinitionObject = EH_InstanceServer.ComponentServer.EmitObject(uuid)
+                    Dim obj As IGH_DocumentObject = Instances.ComponentServer.EmitObject(uuid)
 
                     If (obj Is Nothing) Then
                         e.Effect = DragDropEffects.None
@@ -877,8 +820,7 @@ neg_effect:
                     InstantiateNewObject(uuid, canvas_vec, True)
                     Regen()
                 Catch ex As Exception
-                    EH_LogServer.AddMessage("An error occured during EH_Canvas::DragDrop()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
-                    ASSERT(New Guid("{C4B2852E-26A5-4bca-9204-76C344A21EA8}"), "An error occured during EH_Canvas::DragDrop()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+                    ASSERT(New Guid("{C4B2852E-26A5-4bca-9204-76C344A21EA8}"), "An error occured during GH_Canvas::DragDrop()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
                 End Try
             End If
 
@@ -912,20 +854,20 @@ neg_effect:
 
 ' A drop of several files always comes here, and so does a single .gh or .ghx file.
 AlwaysAskUser:
-                    Dim dlgAction As New EH_FileDragDropOptions()
-                    EH_WindowsFormUtil.CenterFormOnCursor(dlgAction, True)
+                    Dim dlgAction As New GH_FileDragDropOptions()
+                    GH_WindowsFormUtil.CenterFormOnCursor(dlgAction, True)
                     Dim rc As DialogResult = dlgAction.ShowDialog()
                     If (rc <> Windows.Forms.DialogResult.OK) Then Return
 
                     Select Case (dlgAction.FileOption)
-                        Case EH_FileDragDropOptions.FileDragDropOption.Open
+                        Case GH_FileDragDropOptions.FileDragDropOption.Open
                             Canvas_DragDrop_OpenFiles(srcs)
-                        Case EH_FileDragDropOptions.FileDragDropOption.Merge
+                        Case GH_FileDragDropOptions.FileDragDropOption.Merge
                             Canvas_DragDrop_MergeFiles(srcs)
-                        Case EH_FileDragDropOptions.FileDragDropOption.Reference
+                        Case GH_FileDragDropOptions.FileDragDropOption.Reference
                             ' The Reference option only raises an assert; nothing is opened.
                             ASSERT(New Guid("{5EE24677-9409-43c4-9F10-D547ADC65326}"), "Reference option is not yet available.")
-                        Case EH_FileDragDropOptions.FileDragDropOption.Examine
+                        Case GH_FileDragDropOptions.FileDragDropOption.Examine
                             Canvas_DragDrop_ExamineFiles(srcs)
                     End Select
                 Catch ex As Exception
@@ -934,16 +876,16 @@ AlwaysAskUser:
         End Sub
 
         Private Function HandleObjectDropTarget(ByVal file_path As String) As Boolean
-            Dim def = EH_InstanceServer.ActiveDefinition
+            Dim def = Document
             If (def Is Nothing) Then Return False
 
             Dim canvas_vec As PointF = Viewport.UnprojectPoint(PointToClient(Windows.Forms.Cursor.Position))
-            Dim attr As IEH_Attributes = def.FindAttribute(canvas_vec, False)
+            Dim attr As IGH_Attributes = def.FindAttribute(canvas_vec, False)
             If (attr Is Nothing) Then Return False
 
-            Dim parent As IEH_DefinitionObject = attr.Owner
-            If (TypeOf parent Is IEH_FileDropTarget) Then
-                Dim ft As IEH_FileDropTarget = parent
+            Dim parent As IGH_DocumentObject = attr.DocObject
+            If (TypeOf parent Is IGH_FileDropTarget) Then
+                Dim ft As IGH_FileDropTarget = parent
 
                 ' An accepting target's HandleDrop result decides; False falls through to the
                 ' extension handling.
@@ -968,9 +910,9 @@ AlwaysAskUser:
                 GoTo check_mesh_data
 
 load_image:
-                Dim img_sampler As EH_ImageSampler = Nothing
+                Dim img_sampler As GH_ImageSampler = Nothing
                 Try
-                    img_sampler = New EH_ImageSampler(filename)
+                    img_sampler = New GH_ImageSampler(filename)
                 Catch ex As System.Exception
                     MessageBox.Show("Image could not be loaded. Are you certain it is not corrupt?", "Image loading error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     ' This returns True even on failure, so the caller does not also show the
@@ -985,8 +927,8 @@ load_image:
                 Return True
 
 check_mesh_data:
-                If (EH_ReadFileComponent.IsAcceptableFileFormat(filename)) Then
-                    Dim read_comp As New EH_ReadFileComponent(filename)
+                If (GH_ReadFileComponent.IsAcceptableFileFormat(filename)) Then
+                    Dim read_comp As New GH_ReadFileComponent(filename)
                     InstantiateNewObject(read_comp, canvasVector, False)
                     read_comp.ExpireSolution(True)
                     Return True
@@ -1001,150 +943,119 @@ check_mesh_data:
         Private Sub Canvas_DragDrop_OpenFiles(ByVal filepaths() As String)
             For Each path As String In filepaths
                 Try
-                    Dim wrapper As New EH_DefinitionIOWrapper(False)
-                    ' Unreadable files are skipped silently.
-                    If (Not wrapper.ReadFromFile(path)) Then Continue For
-
-                    ' Each file replaces the active definition in turn, so with several files the
-                    ' last readable one stays active.
-                    EH_InstanceServer.DefinitionServer.ActiveDefinition = wrapper.Definition
-                    EH_InstanceServer.DefinitionServer.ActiveDefinition.IsModified = False
-                    wrapper.Definition = Nothing
-                    wrapper = Nothing
-
-                    EH_InstanceServer.RegenCanvas()
-                    ' IsModified is cleared again after RegenCanvas, so the opened file reads as
-                    ' unmodified afterwards.
-                    EH_InstanceServer.ActiveDefinition.IsModified = False
+                    Dim io As New GH_DocumentIO()
+                    If (Not io.Open(path)) Then Continue For
+                    Instances.DocumentServer.AddDocument(io.Document)
+                    Document = io.Document
+                    Document.IsModified = False
                 Catch ex As Exception
-                    'Shush IEH_Archivable(this)->Deserialize_List()' will announce that it encountered garbage data
                 End Try
             Next
-
-            ' A single new solution and a single round of events follow all the files, not one per
-            ' file.
-            If (EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then EH_InstanceServer.DefinitionServer.ActiveDefinition.NewSolution(True)
-
-            EH_InstanceServer.DefinitionServer.OnDefinitionListChanged()
-            EH_InstanceServer.DefinitionServer.OnNewActiveDefinition(Nothing)
+            If (IsDocument) Then Document.NewSolution(True)
+            Instances.RedrawCanvas()
         End Sub
 
         Private Sub Canvas_DragDrop_MergeFiles(ByVal filepaths() As String)
-            ' raise_events is True only when no definition existed; it is then created with events
-            ' muted and announced after the merge.
-            Dim raise_events As Boolean = (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition)
-            If (raise_events) Then
-                EH_InstanceServer.DefinitionServer.RaiseEvents = False
-                EH_InstanceServer.DefinitionServer.CreateNewActiveDefinition(Me.Viewport)
-                EH_InstanceServer.DefinitionServer.RaiseEvents = True
-            End If
-
+            If (Not IsDocument) Then Document = Instances.DocumentServer.AddNewDocument()
             For Each path As String In filepaths
                 Try
-                    Dim wrapper As New EH_DefinitionIOWrapper(False)
-                    If (Not wrapper.ReadFromFile(path)) Then Continue For
-
-                    EH_InstanceServer.DefinitionServer.ActiveDefinition.MergeDefinition(wrapper.Definition, True)
-                    wrapper.Definition = Nothing
-                    wrapper = Nothing
-
-                    EH_InstanceServer.ActiveDefinition.IsModified = False
+                    Dim io As New GH_DocumentIO()
+                    If (Not io.Open(path)) Then Continue For
+                    Document.MergeDocument(io.Document)
                 Catch ex As Exception
-                    'Shush IEH_Archivable(this)->Deserialize_List()' will announce that it encountered garbage data
                 End Try
             Next
-
-            EH_InstanceServer.RegenCanvas()
-            If (EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then EH_InstanceServer.DefinitionServer.ActiveDefinition.NewSolution(True)
-
-            If (raise_events) Then
-                EH_InstanceServer.DefinitionServer.OnDefinitionListChanged()
-                EH_InstanceServer.DefinitionServer.OnNewActiveDefinition(Nothing)
-            End If
+            Instances.RedrawCanvas()
+            If (IsDocument) Then Document.NewSolution(True)
         End Sub
 
         Private Sub Canvas_DragDrop_ExamineFiles(ByVal filepaths() As String)
             ' Solutions stay disabled after the files open, which keeps the red border and lock
             ' icon on screen.
-            EH_Definition.EnableSolutions = False
+            GH_Document.EnableSolutions = False
             Canvas_DragDrop_OpenFiles(filepaths)
         End Sub
 
-        Private Sub EH_Canvas_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseWheel
+        Private Sub GH_Canvas_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseWheel
             Try
-                Dim ev As New EH_CanvasMouseEvent(m_Viewport, e)
+                Dim ev As New GH_CanvasMouseEvent(m_Viewport, e)
                 m_Viewport.DollyZoom(ev)
                 Regen()
             Catch ex As Exception
-                EH_LogServer.AddMessage("An error occured during EH_Canvas::MouseWheel()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
-                ASSERT(New Guid("{2B0FB0EC-4EAF-4936-B8AA-D240EA2817F5}"), "An error occured during EH_Canvas::MouseWheel()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+                ASSERT(New Guid("{2B0FB0EC-4EAF-4936-B8AA-D240EA2817F5}"), "An error occured during GH_Canvas::MouseWheel()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
             End Try
         End Sub
 
         Public Function InstantiateNewObject(ByVal uuid As Guid, ByVal at As PointF, ByVal bUpdate As Boolean) As Boolean
-            Return InstantiateNewObject(EH_InstanceServer.ComponentServer.EmitObject(uuid), at, bUpdate)
+            Return InstantiateNewObject(Instances.ComponentServer.EmitObject(uuid), at, bUpdate)
         End Function
 
-        Public Function InstantiateNewObject(ByVal obj As IEH_DefinitionObject, ByVal at As PointF, ByVal bUpdate As Boolean) As Boolean
+        Public Function InstantiateNewObject(ByVal obj As IGH_DocumentObject, ByVal at As PointF, ByVal bUpdate As Boolean) As Boolean
             Try
                 If (obj Is Nothing) Then Return False
-
-                ' Objects emitted without attributes get stand-alone ones, because positioning
-                ' below reads Attributes.
                 If (obj.Attributes Is Nothing) Then
-                    obj.CreateStandAloneAttributes()
+                    obj.CreateAttributes()
                 End If
 
-                ' When no definition exists, one is created with events muted. The definition-list
-                ' and active-definition events are then raised once, after the object has been
-                ' added.
-                Dim bRaiseEvents As Boolean = (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition)
-                If (bRaiseEvents) Then
-                    EH_InstanceServer.DefinitionServer.RaiseEvents = False
-                    EH_InstanceServer.DefinitionServer.CreateNewActiveDefinition(Viewport)
-                    EH_InstanceServer.DefinitionServer.RaiseEvents = True
-                End If
+                ' Without a document a new one is made for this canvas first.
+                If (Not IsDocument) Then Document = Instances.DocumentServer.AddNewDocument()
 
-                ' Positioning takes two passes. The first guess uses the bounding box before
-                ' layout. Layout may change the box, so the pivot is then shifted by the offset
-                ' between the point at and the real box centre. Example: with at = (100, 100),
-                ' suppose layout gives a box from (70, 80) to (140, 120). Its centre is (105,
-                ' 100), so the pivot moves by (-5, 0).
-                obj.Attributes.Pivot = New PointF(at.X - (0.5F * obj.Attributes.BoundingBox.Width), at.Y - (0.5F * obj.Attributes.BoundingBox.Height))
+                obj.Attributes.Pivot = New PointF(at.X - (0.5F * obj.Attributes.Bounds.Width), at.Y - (0.5F * obj.Attributes.Bounds.Height))
                 obj.Attributes.ExpireLayout()
-                obj.Attributes.Layout()
+                obj.Attributes.PerformLayout()
 
-                Dim bbox As RectangleF = obj.Attributes.BoundingBox
+                ' The bounds need not be centred on the pivot, so the object is shifted until its
+                ' bounds are centred on the drop point.
+                Dim bbox As RectangleF = obj.Attributes.Bounds
                 Dim offset_x As Single = at.X - (0.5F * (bbox.Left + bbox.Right))
                 Dim offset_y As Single = at.Y - (0.5F * (bbox.Top + bbox.Bottom))
                 obj.Attributes.Pivot += New SizeF(offset_x, offset_y)
                 obj.Attributes.ExpireLayout()
 
-                EH_InstanceServer.DefinitionServer.ActiveDefinition.AddObject(obj, bUpdate)
-                EH_LogServer.AddMessage("New component added to structure: " + obj.Name, EH_RuntimeMessageType.Info)
-
-                If (bRaiseEvents) Then
-                    EH_InstanceServer.DefinitionServer.OnDefinitionListChanged()
-                    EH_InstanceServer.DefinitionServer.OnNewActiveDefinition(Nothing)
-                End If
-
+                Document.AddObject(obj, bUpdate)
                 Return True
             Catch ex As Exception
-                ' Any exception is logged and asserted, and the function then returns False, the
-                ' default value of Boolean.
-                EH_LogServer.AddMessage("An error occured during EH_Canvas::InstantiateNewObject()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
-                ASSERT(New Guid("{D2593BEF-1047-4605-865F-90B9A3D7AB05}"), "An error occured during EH_Canvas::InstantiateNewObject()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
             End Try
         End Function
 
-        Private Sub EH_Canvas_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
+        ''' <summary>
+        ''' Selects the top-level object at a canvas point: Shift adds it, Control removes it, and a
+        ''' plain click selects only it. A plain click on empty canvas clears the selection.
+        ''' Returns whether the selection changed.
+        ''' </summary>
+        Private Function SelectAt(ByVal pt As PointF, ByVal shift As Boolean, ByVal ctrl As Boolean) As Boolean
+            Dim attr As IGH_Attributes = Document.FindAttribute(pt, True)
+            Dim changed As Boolean = False
+            If (attr Is Nothing) Then
+                If (shift OrElse ctrl) Then Return False
+            ElseIf (shift) Then
+                changed = Not attr.Selected
+                attr.Selected = True
+                Return changed
+            ElseIf (ctrl) Then
+                changed = attr.Selected
+                attr.Selected = False
+                Return changed
+            ElseIf (attr.Selected) Then
+                ' A click on a selected object keeps the selection, so the whole set can be dragged.
+                Return False
+            End If
+            For Each obj As IGH_DocumentObject In Document.Objects
+                If (obj.Attributes Is Nothing) Then Continue For
+                Dim want As Boolean = (obj.Attributes Is attr)
+                If (obj.Attributes.Selected <> want) Then
+                    obj.Attributes.Selected = want
+                    changed = True
+                End If
+            Next
+            Return changed
+        End Function
+
+        Private Sub GH_Canvas_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
             Try
                 ' Any press cancels a pending tooltip, and clears a shown one only if this canvas
                 ' owns it.
-                m_TooltipTracker.Stop()
-                If (EH_Tooltip.IsOwner(Me)) Then EH_Tooltip.Clear()
-
-                Dim evT As New EH_CanvasMouseEvent(Me.Viewport, e)
+                Dim evT As New GH_CanvasMouseEvent(Me.Viewport, e)
 
                 ' Capture holders come first (interaction, widget, object), then uncaptured
                 ' widgets and objects. Only if none of them claims the click does the default
@@ -1156,18 +1067,17 @@ check_mesh_data:
                 If (MouseDown_InactiveObject(evT)) Then Return
                 MouseDown_DefaultBehaviour(evT)
             Catch ex As Exception
-                EH_LogServer.AddMessage("An error occured during EH_Canvas::MouseDown()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
-                ASSERT(New Guid("{24484A5E-F272-48bb-A431-150DBDCA91FC}"), "An error occured during EH_Canvas::MouseDown()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+                ASSERT(New Guid("{24484A5E-F272-48bb-A431-150DBDCA91FC}"), "An error occured during GH_Canvas::MouseDown()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
             End Try
         End Sub
 
-        Private Function MouseDown_Interaction(ByVal e As EH_CanvasMouseEvent) As Boolean
+        Private Function MouseDown_Interaction(ByVal e As GH_CanvasMouseEvent) As Boolean
             If (m_Interaction Is Nothing) Then Return False
 
             Select Case (m_Interaction.RespondToMouseDown(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     ' IsActive is read before clearing, because the setter destroys the
                     ' interaction. An interaction that releases while inactive lets the event fall
                     ' through to the later handlers.
@@ -1181,13 +1091,13 @@ check_mesh_data:
             End Select
         End Function
 
-        Private Function MouseDown_ActiveWidget(ByVal e As EH_CanvasMouseEvent) As Boolean
+        Private Function MouseDown_ActiveWidget(ByVal e As GH_CanvasMouseEvent) As Boolean
             If (ActiveWidget Is Nothing) Then Return False
 
             Select Case (ActiveWidget.RespondToMouseDown(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     ActiveWidget = Nothing
                     Return True
             End Select
@@ -1195,20 +1105,20 @@ check_mesh_data:
             Return False
         End Function
 
-        Private Function MouseDown_InactiveWidget(ByVal e As EH_CanvasMouseEvent) As Boolean
+        Private Function MouseDown_InactiveWidget(ByVal e As GH_CanvasMouseEvent) As Boolean
             ' The first visible widget in list order that does not answer Ignore takes the click.
             ' Unlike the move and double-click paths, there is no Contains check here, so each
             ' widget must do its own hit test.
-            For Each w As IEH_CanvasWidget In m_Widgets
+            For Each w As IGH_Widget In m_Widgets
                 If (Not w.Visible) Then Continue For
 
                 Select Case (w.RespondToMouseDown(Me, e))
-                    Case EH_ObjectResponse.Ignore
+                    Case GH_ObjectResponse.Ignore
                         'Continue and do nothing, a widget did not want to claim the mouse-down event
-                    Case EH_ObjectResponse.Capture
+                    Case GH_ObjectResponse.Capture
                         ActiveWidget = w
                         Return True
-                    Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                         Return True
                 End Select
             Next
@@ -1216,13 +1126,13 @@ check_mesh_data:
             Return False
         End Function
 
-        Private Function MouseDown_ActiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
+        Private Function MouseDown_ActiveObject(ByVal e As GH_CanvasMouseEvent) As Boolean
             If (ActiveObject Is Nothing) Then Return False
 
             Select Case (ActiveObject.RespondToMouseDown(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     ActiveObject = Nothing
                     Return True
             End Select
@@ -1230,66 +1140,63 @@ check_mesh_data:
             Return False
         End Function
 
-        Private Function MouseDown_InactiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
-            If (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then Return False
+        Private Function MouseDown_InactiveObject(ByVal e As GH_CanvasMouseEvent) As Boolean
+            If (Not IsDocument) Then Return False
 
-            Dim attr As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(e.CanvasLocation, False)
+            Dim attr As IGH_Attributes = Document.FindAttribute(e.CanvasLocation, False)
             If (attr Is Nothing) Then Return False
 
             ' Ignore lets the click fall through to the default behaviour.
-            Select Case (attr.Owner.RespondToMouseDown(Me, e))
-                Case EH_ObjectResponse.Ignore
+            Select Case (attr.RespondToMouseDown(Me, e))
+                Case GH_ObjectResponse.Ignore
                     Return False
-                Case EH_ObjectResponse.Capture
-                    ActiveObject = attr.Owner
+                Case GH_ObjectResponse.Capture
+                    ActiveObject = attr
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     Return True
             End Select
 
             Return False
         End Function
 
-        Private Function MouseDown_DefaultBehaviour(ByVal e As EH_CanvasMouseEvent) As Boolean
+        Private Function MouseDown_DefaultBehaviour(ByVal e As GH_CanvasMouseEvent) As Boolean
             Select Case (e.Button)
                 Case Windows.Forms.MouseButtons.Right
                     ' This is an exact comparison, so Ctrl+Shift+right-drag pans instead of
                     ' zooming.
                     If Windows.Forms.Control.ModifierKeys = Windows.Forms.Keys.Control Then
                         'Handle right-click + ctrl to ctrl-zoom
-                        ActiveInteraction = New EH_ZoomInteraction(Me, e)
+                        ActiveInteraction = New GH_ZoomInteraction(Me, e)
                     Else
-                        ActiveInteraction = New EH_PanInteraction(Me, e)
+                        ActiveInteraction = New GH_PanInteraction(Me, e)
                     End If
 
                 Case Windows.Forms.MouseButtons.Left
-                    If (EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then
+                    If (IsDocument) Then
                         Dim shift As Boolean = ((Windows.Forms.Control.ModifierKeys And Windows.Forms.Keys.Shift) = Keys.Shift)
                         Dim ctrl As Boolean = ((Windows.Forms.Control.ModifierKeys And Windows.Forms.Keys.Control) = Keys.Control)
                         ' Alt alone skips selection so the current selection can be dragged. Alt
                         ' with other modifiers still selects.
                         If (Windows.Forms.Control.ModifierKeys = Windows.Forms.Keys.Alt) Then GoTo drag_behaviour
 
-                        Dim sel_res As EH_StructureResult = EH_InstanceServer.DefinitionServer.ActiveDefinition.Select(e.CanvasLocation, shift, ctrl)
-                        ' The host document is regenerated only when the selection actually
-                        ' changed.
-                        If (sel_res = EH_StructureResult.Changed) Then
+                        If (SelectAt(e.CanvasLocation, shift, ctrl)) Then
                             Regen()
-                            RMA.Rhino.RhUtil.RhinoApp().ActiveDoc().Regen()
+                            Instances.RedrawAll()
                         End If
 
 drag_behaviour:
-                        Dim attr_body As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(e.CanvasLocation, False)
-                        Dim attr_grip As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttributeByGrip(e.CanvasLocation, False, GH_AttributeGrips.Input)
+                        Dim attr_body As IGH_Attributes = Document.FindAttribute(e.CanvasLocation, False)
+                        Dim attr_grip As IGH_Attributes = Document.FindAttributeByGrip(e.CanvasLocation, False, True, False)
 
                         If (attr_body IsNot Nothing) Then
                             ' A click that hits both the body and an input grip of the same
                             ' attributes starts a wire rather than a drag.
                             If (attr_grip Is attr_body) Then
-                                ActiveInteraction = New EH_DrawWireInteraction(Me, e, attr_body.Owner)
+                                ActiveInteraction = New GH_WireInteraction(Me, e, attr_body.DocObject)
                             Else
                                 'Only allow object dragging if we have objects that can actually be dragged
-                                Dim drag_int As New EH_DragInteraction(Me, e)
+                                Dim drag_int As New GH_DragInteraction(Me, e)
                                 ' No interaction starts when nothing can be dragged. The caller
                                 ' ignores this return value.
                                 If (drag_int.AttributeCount = 0) Then Return False
@@ -1297,12 +1204,12 @@ drag_behaviour:
                             End If
                         ElseIf (attr_grip IsNot Nothing) Then
                             'If we clicked on an input param, then clicking and dragging out a wire
-                            ActiveInteraction = New EH_DrawWireInteraction(Me, e, attr_grip.Owner)
+                            ActiveInteraction = New GH_WireInteraction(Me, e, attr_grip.DocObject)
                         Else
-                            ActiveInteraction = New EH_WindowSelectInteraction(Me, e)
+                            ActiveInteraction = New GH_WindowSelectInteraction(Me, e)
                         End If
                     Else
-                        ActiveInteraction = New EH_WindowSelectInteraction(Me, e)
+                        ActiveInteraction = New GH_WindowSelectInteraction(Me, e)
                     End If
             End Select
 
@@ -1311,7 +1218,7 @@ drag_behaviour:
 
         Private Sub Canvas_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
             Try
-                Dim evT As New EH_CanvasMouseEvent(Me.Viewport, e)
+                Dim evT As New GH_CanvasMouseEvent(Me.Viewport, e)
 
                 If (MouseUp_Interaction(evT)) Then Return
                 If (MouseUp_ActiveWidget(evT)) Then Return
@@ -1321,13 +1228,13 @@ drag_behaviour:
                 ' A right click reaches this point only when every handler above declined it,
                 ' including a pan interaction that released while no longer active.
                 If (e.Button = Windows.Forms.MouseButtons.Right) Then
-                    If (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then Return
+                    If (Not IsDocument) Then Return
 
-                    Dim attr As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(m_Viewport.UnprojectPoint(e.Location), False)
+                    Dim attr As IGH_Attributes = Document.FindAttribute(m_Viewport.UnprojectPoint(e.Location), False)
                     If (attr Is Nothing) Then Return
 
                     Dim strip As New System.Windows.Forms.ContextMenuStrip()
-                    attr.Owner.AppendToInstanceMenu(strip)
+                    attr.DocObject.AppendMenuItems(strip)
                     ' The menu is shown only when the object added at least one item. Any running
                     ' interaction is ended first.
                     If (strip.Items.Count > 0) Then
@@ -1340,18 +1247,17 @@ drag_behaviour:
                     End If
                 End If
             Catch ex As Exception
-                EH_LogServer.AddMessage("An error occured during EH_Canvas::MouseUp()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
-                ASSERT(New Guid("{87543B20-8BC8-4860-AAC4-6833AC6E8A08}"), "An error occured during EH_Canvas::MouseUp()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+                ASSERT(New Guid("{87543B20-8BC8-4860-AAC4-6833AC6E8A08}"), "An error occured during GH_Canvas::MouseUp()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
             End Try
         End Sub
 
-        Private Function MouseUp_Interaction(ByVal e As EH_CanvasMouseEvent) As Boolean
+        Private Function MouseUp_Interaction(ByVal e As GH_CanvasMouseEvent) As Boolean
             If (ActiveInteraction Is Nothing) Then Return False
 
             Select Case (ActiveInteraction.RespondToMouseUp(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     If (ActiveInteraction.IsActive) Then
                         ActiveInteraction = Nothing
                         Return True
@@ -1362,13 +1268,13 @@ drag_behaviour:
             End Select
         End Function
 
-        Private Function MouseUp_ActiveWidget(ByVal e As EH_CanvasMouseEvent) As Boolean
+        Private Function MouseUp_ActiveWidget(ByVal e As GH_CanvasMouseEvent) As Boolean
             If (ActiveWidget Is Nothing) Then Return False
 
             Select Case (ActiveWidget.RespondToMouseUp(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     ActiveWidget = Nothing
                     Return True
             End Select
@@ -1376,13 +1282,13 @@ drag_behaviour:
             Return False
         End Function
 
-        Private Function MouseUp_ActiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
+        Private Function MouseUp_ActiveObject(ByVal e As GH_CanvasMouseEvent) As Boolean
             If (ActiveObject Is Nothing) Then Return False
 
             Select Case (ActiveObject.RespondToMouseUp(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     ActiveObject = Nothing
                     Return True
             End Select
@@ -1390,26 +1296,26 @@ drag_behaviour:
             Return False
         End Function
 
-        Private Function MouseUp_InactiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
-            If (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then Return False
+        Private Function MouseUp_InactiveObject(ByVal e As GH_CanvasMouseEvent) As Boolean
+            If (Not IsDocument) Then Return False
 
-            Dim attr As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(e.CanvasLocation, False)
+            Dim attr As IGH_Attributes = Document.FindAttribute(e.CanvasLocation, False)
             If (attr Is Nothing) Then Return False
 
-            Select Case (attr.Owner.RespondToMouseUp(Me, e))
-                Case EH_ObjectResponse.Ignore
+            Select Case (attr.RespondToMouseUp(Me, e))
+                Case GH_ObjectResponse.Ignore
                     Return False
-                Case EH_ObjectResponse.Capture
-                    ActiveObject = attr.Owner
+                Case GH_ObjectResponse.Capture
+                    ActiveObject = attr
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     Return True
             End Select
 
             Return False
         End Function
 
-        Protected WithEvents m_TooltipTracker As New EH_TooltipDelayTracker()
+        Protected WithEvents m_Tooltip As New GH_TooltipComponent()
         ''' <summary>
         ''' -1 means the setting has not been read yet.
         ''' </summary>
@@ -1420,93 +1326,35 @@ drag_behaviour:
                 If (Me.DesignMode) Then Return -1
                 ' The setting is read lazily with a default of 350. A negative stored value yields
                 ' 0 and is read again on every call, because the field stays negative.
-                If (m_TooltipDelay < 0) Then m_TooltipDelay = EH_InstanceServer.SettingsServer.GetValue("Canvas.TooltipDelay", 350)
+                If (m_TooltipDelay < 0) Then m_TooltipDelay = Instances.Settings.GetValue("Canvas.TooltipDelay", 350)
                 If (m_TooltipDelay < 0) Then Return 0
                 Return m_TooltipDelay
             End Get
         End Property
 
-        Protected Sub OnDelayExpired(ByVal sender As EH_TooltipDelayTracker, ByVal e As EH_TooltipDelayTrackerEventArgs)
-            'Do not disturb user menus
-            If (Control.MouseButtons <> Windows.Forms.MouseButtons.None) Then
-
-                If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
-                Return
-
-            End If
-
-            If (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then
-
-                If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
-                Return
-
-            End If
-
-            ' If the cursor has moved since the delay started, the tooltip is cancelled rather
-            ' than shown in the wrong place.
-            If (Windows.Forms.Cursor.Position <> e.CursorAtStart) Then
-
-                If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
-                Return
-
-            End If
-
-            Dim canvas_loc As PointF = Viewport.UnprojectPoint(PointToClient(Cursor.Position))
-            Dim attr As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(canvas_loc, False)
-            If (attr Is Nothing) Then
-
-                If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
-                Return
-
-            End If
-            ' Attributes found here must implement IEH_TooltipAwareObject; CType throws otherwise.
-            If (Not CType(attr, IEH_TooltipAwareObject).TooltipEnabled) Then
-
-                If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
-                Return
-
-            End If
-
-            ' When the shown tooltip already belongs to these attributes, it is only repositioned
-            ' rather than rebuilt.
-            If EH_Tooltip.IsTag(attr) Then
-                EH_Tooltip.Adjust()
-            Else
-                Dim aware_ob As IEH_TooltipAwareObject = CType(attr, IEH_TooltipAwareObject)
-
-                ' A point outside the tooltip area leaves any current tooltip as it is.
-                If (Not aware_ob.IsTtipPoint(canvas_loc)) Then
-
-                    'It is what it is.
-                    Return
-
-                End If
-
-                Dim title, description, examples As String
-                Dim icon As Bitmap
-
-                title = Nothing : description = Nothing : examples = Nothing
-                icon = (Nothing)
-
-                ' The tag is set before the data, so the next expiry over the same attributes
-                ' takes the Adjust path.
-                If (Not aware_ob.TooltipSetup(title, description, examples, icon, canvas_loc)) Then Return
-
-                'Only set in here.
-                EH_Tooltip.Tag = attr
-                EH_Tooltip.SetToolTipData(Me, title, description, examples, icon, Nothing)
-            End If
-        End Sub
-
-        Protected Sub TooltipTrackerExpired(ByVal sender As EH_TooltipDelayTracker, ByVal e As EH_TooltipDelayTrackerEventArgs) Handles m_TooltipTracker.DelayExpired
-            ' Holding Alt suppresses tooltips.
+        Private Sub m_Tooltip_PopulateTooltip(ByVal sender As Object, ByVal e As GH_TooltipDisplayEventArgs) Handles m_Tooltip.PopulateTooltip
             If (Control.ModifierKeys = Keys.Alt) Then Return
-            BeginInvoke(New EH_TooltipDelayTracker.OnDelayExpired(AddressOf OnDelayExpired), sender, e)         'This needs to be done to allow re-entrant functionality.
+            If (IsActiveInteraction) Then Return
+            Dim canvas_loc As PointF = Viewport.UnprojectPoint(e.Point)
+            For Each w As IGH_Widget In m_Widgets
+                If (Not w.Visible) Then Continue For
+                If (Not w.TooltipEnabled) Then Continue For
+                If (Not w.IsTooltipRegion(canvas_loc)) Then Continue For
+                w.SetupTooltip(canvas_loc, e)
+                Return
+            Next
+            If (Not IsDocument) Then Return
+            Dim attr As IGH_Attributes = Document.FindAttribute(canvas_loc, False)
+            If (attr Is Nothing) Then Return
+            If (Not attr.TooltipEnabled) Then Return
+            If (Not attr.IsTooltipRegion(canvas_loc)) Then Return
+            attr.SetupTooltip(canvas_loc, e)
         End Sub
+
 
         Private Sub Canvas_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
             Try
-                Dim evT As New EH_CanvasMouseEvent(Me.Viewport, e)
+                Dim evT As New GH_CanvasMouseEvent(Me.Viewport, e)
 
                 If (MouseMove_Interaction(evT)) Then Return
                 If (MouseMove_ActiveWidget(evT)) Then Return
@@ -1516,30 +1364,18 @@ drag_behaviour:
 
                 If (Cursor <> Windows.Forms.Cursors.Default) Then Cursor = Windows.Forms.Cursors.Default
 
-                If (e.Button = Windows.Forms.MouseButtons.None) Then
-                    ' When the tracker already started from this exact position, a repeated move
-                    ' event there does not restart the delay.
-                    If (m_TooltipTracker.TrackFrom = Windows.Forms.Cursor.Position) Then Return
-                    If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
-                    m_TooltipTracker.Start(TooltipDelay)
-                Else
-                    ' Holding any button stops tooltip tracking for the whole move.
-                    m_TooltipTracker.Stop()
-                    If EH_Tooltip.IsOwner(Me) Then EH_Tooltip.Clear()
-                End If
             Catch ex As Exception
-                EH_LogServer.AddMessage("An error occured during EH_Canvas::MouseMove()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
-                ASSERT(New Guid("{AE519D08-EA10-4548-A4B9-9D4F94C95339}"), "An error occured during EH_Canvas::MouseMove()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+                ASSERT(New Guid("{AE519D08-EA10-4548-A4B9-9D4F94C95339}"), "An error occured during GH_Canvas::MouseMove()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
             End Try
         End Sub
 
-        Private Function MouseMove_Interaction(ByVal e As EH_CanvasMouseEvent) As Boolean
+        Private Function MouseMove_Interaction(ByVal e As GH_CanvasMouseEvent) As Boolean
             If (ActiveInteraction Is Nothing) Then Return False
 
             Select Case (m_Interaction.RespondToMouseMove(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     If (ActiveInteraction.IsActive) Then
                         ActiveInteraction = Nothing
                         Return True
@@ -1550,33 +1386,33 @@ drag_behaviour:
             End Select
         End Function
 
-        Private Function MouseMove_ActiveWidget(ByVal e As EH_CanvasMouseEvent) As Boolean
+        Private Function MouseMove_ActiveWidget(ByVal e As GH_CanvasMouseEvent) As Boolean
             If (ActiveWidget Is Nothing) Then Return False
 
             Select Case (ActiveWidget.RespondToMouseMove(Me, e))
                 ' During moves, HandledButNoCaptureRequired keeps the widget captured; only
                 ' Release ends capture. The same holds for ActiveObject below.
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture, GH_ObjectResponse.Handled
                     Return True
-                Case EH_ObjectResponse.Release
+                Case GH_ObjectResponse.Release
                     ActiveWidget = Nothing
                     Return True
             End Select
         End Function
 
-        Private Function MouseMove_InactiveWidget(ByVal e As EH_CanvasMouseEvent) As Boolean
-            For Each w As IEH_CanvasWidget In m_Widgets
+        Private Function MouseMove_InactiveWidget(ByVal e As GH_CanvasMouseEvent) As Boolean
+            For Each w As IGH_Widget In m_Widgets
                 If (Not w.Visible) Then Continue For
                 ' Unlike mouse-down, move events reach only widgets that contain the point.
                 If (Not w.Contains(e.CanvasLocation)) Then Continue For
 
                 Select Case (w.RespondToMouseMove(Me, e))
-                    Case EH_ObjectResponse.Ignore
+                    Case GH_ObjectResponse.Ignore
                         'Continue and do nothing, a widget did not want to claim the mouse-move event
-                    Case EH_ObjectResponse.Capture
+                    Case GH_ObjectResponse.Capture
                         ActiveWidget = w
                         Return True
-                    Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                         Return True
                 End Select
             Next
@@ -1584,13 +1420,13 @@ drag_behaviour:
             Return False
         End Function
 
-        Private Function MouseMove_ActiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
+        Private Function MouseMove_ActiveObject(ByVal e As GH_CanvasMouseEvent) As Boolean
             If (ActiveObject Is Nothing) Then Return False
 
             Select Case (ActiveObject.RespondToMouseMove(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture, GH_ObjectResponse.Handled
                     Return True
-                Case EH_ObjectResponse.Release
+                Case GH_ObjectResponse.Release
                     ActiveObject = Nothing
                     Return True
             End Select
@@ -1598,34 +1434,34 @@ drag_behaviour:
             Return False
         End Function
 
-        Private Function MouseMove_InactiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
-            If (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then Return False
+        Private Function MouseMove_InactiveObject(ByVal e As GH_CanvasMouseEvent) As Boolean
+            If (Not IsDocument) Then Return False
 
-            Dim attr As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(e.CanvasLocation, False)
+            Dim attr As IGH_Attributes = Document.FindAttribute(e.CanvasLocation, False)
             If (attr Is Nothing) Then Return False
 
-            Select Case (attr.Owner.RespondToMouseMove(Me, e))
-                Case EH_ObjectResponse.Ignore
+            Select Case (attr.RespondToMouseMove(Me, e))
+                Case GH_ObjectResponse.Ignore
                     Return False
-                Case EH_ObjectResponse.Capture
-                    ActiveObject = attr.Owner
+                Case GH_ObjectResponse.Capture
+                    ActiveObject = attr
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     Return True
             End Select
 
             Return False
         End Function
 
-        Private Sub EH_Canvas_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDoubleClick
+        Private Sub GH_Canvas_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDoubleClick
             Try
-                Dim evT As New EH_CanvasMouseEvent(Me.Viewport, e)
+                Dim evT As New GH_CanvasMouseEvent(Me.Viewport, e)
                 Dim attr_handled As Boolean = False
 
                 ' The hit test is taken before dispatch, so the search box opens only over empty
                 ' canvas, whatever the handlers do afterwards.
-                If (EH_InstanceServer.DefinitionServer.ActiveDefinition IsNot Nothing) Then
-                    Dim attr As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(evT.CanvasLocation, False)
+                If (Document IsNot Nothing) Then
+                    Dim attr As IGH_Attributes = Document.FindAttribute(evT.CanvasLocation, False)
                     attr_handled = (attr IsNot Nothing)
                     attr = Nothing
                 End If
@@ -1636,14 +1472,12 @@ drag_behaviour:
                 If (DoubleClick_InactiveWidget(evT)) Then Return
                 If (DoubleClick_InactiveObject(evT)) Then Return
 
-                If (Not attr_handled) Then ShowComponentSearchBox()
             Catch ex As Exception
-                EH_LogServer.AddMessage("An error occured during EH_Canvas::MouseDoubleClick()." + ASSERT_Util.lf + ex.Message, EH_RuntimeMessageType.Error)
-                ASSERT(New Guid("{6460CCC4-EF70-4d24-B969-57E6714B6C1C}"), "An error occured during EH_Canvas::MouseDoubleClick()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
+                ASSERT(New Guid("{6460CCC4-EF70-4d24-B969-57E6714B6C1C}"), "An error occured during GH_Canvas::MouseDoubleClick()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
             End Try
         End Sub
 
-        Private Function DoubleClick_Interaction(ByVal e As EH_CanvasMouseEvent) As Boolean
+        Private Function DoubleClick_Interaction(ByVal e As GH_CanvasMouseEvent) As Boolean
             If (ActiveInteraction Is Nothing) Then Return False
 
             ' An interaction that is no longer active is discarded and does not see the double
@@ -1654,9 +1488,9 @@ drag_behaviour:
             End If
 
             Select Case (m_Interaction.RespondToMouseDoubleClick(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     If (ActiveInteraction.IsActive) Then
                         ActiveInteraction = Nothing
                         Return True
@@ -1667,91 +1501,67 @@ drag_behaviour:
             End Select
         End Function
 
-        Private Function DoubleClick_ActiveWidget(ByVal e As EH_CanvasMouseEvent) As Boolean
+        Private Function DoubleClick_ActiveWidget(ByVal e As GH_CanvasMouseEvent) As Boolean
             If (ActiveWidget Is Nothing) Then Return False
 
             Select Case (ActiveWidget.RespondToMouseDoubleClick(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     ActiveWidget = Nothing
                     Return True
             End Select
         End Function
 
-        Private Function DoubleClick_InactiveWidget(ByVal e As EH_CanvasMouseEvent) As Boolean
-            For Each w As IEH_CanvasWidget In m_Widgets
+        Private Function DoubleClick_InactiveWidget(ByVal e As GH_CanvasMouseEvent) As Boolean
+            For Each w As IGH_Widget In m_Widgets
                 If (Not w.Visible) Then Continue For
                 If (Not w.Contains(e.CanvasLocation)) Then Continue For
 
                 Select Case (w.RespondToMouseDoubleClick(Me, e))
-                    Case EH_ObjectResponse.Ignore
+                    Case GH_ObjectResponse.Ignore
                         'Continue and do nothing, a widget did not want to claim the DoubleClick event
-                    Case EH_ObjectResponse.Capture
+                    Case GH_ObjectResponse.Capture
                         ActiveWidget = w
                         Return True
-                    Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                    Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                         Return True
                 End Select
             Next
         End Function
 
-        Private Function DoubleClick_ActiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
+        Private Function DoubleClick_ActiveObject(ByVal e As GH_CanvasMouseEvent) As Boolean
             If (ActiveObject Is Nothing) Then Return False
 
             Select Case (ActiveObject.RespondToMouseDoubleClick(Me, e))
-                Case EH_ObjectResponse.Ignore, EH_ObjectResponse.Capture
+                Case GH_ObjectResponse.Ignore, GH_ObjectResponse.Capture
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     ActiveObject = Nothing
                     Return True
             End Select
         End Function
 
-        Private Function DoubleClick_InactiveObject(ByVal e As EH_CanvasMouseEvent) As Boolean
-            If (Not EH_InstanceServer.DefinitionServer.IsActiveDefinition) Then Return False
+        Private Function DoubleClick_InactiveObject(ByVal e As GH_CanvasMouseEvent) As Boolean
+            If (Not IsDocument) Then Return False
 
-            Dim attr As IEH_Attributes = EH_InstanceServer.DefinitionServer.ActiveDefinition.FindAttribute(e.CanvasLocation, False)
+            Dim attr As IGH_Attributes = Document.FindAttribute(e.CanvasLocation, False)
             If (attr Is Nothing) Then Return False
 
-            Select Case (attr.Owner.RespondToMouseDoubleClick(Me, e))
-                Case EH_ObjectResponse.Ignore
+            Select Case (attr.RespondToMouseDoubleClick(Me, e))
+                Case GH_ObjectResponse.Ignore
                     Return False
-                Case EH_ObjectResponse.Capture
-                    ActiveObject = attr.Owner
+                Case GH_ObjectResponse.Capture
+                    ActiveObject = attr
                     Return True
-                Case EH_ObjectResponse.Release, EH_ObjectResponse.HandledButNoCaptureRequired
+                Case GH_ObjectResponse.Release, GH_ObjectResponse.Handled
                     Return True
             End Select
         End Function
 
 #Region "Component search"
 
-        ''' <summary>
-        ''' Shows the search box for a component instance at the current cursor location.
-        ''' </summary>
-        ''' <returns>True of the query box was created, false otherwise.</returns>
-        Public Function ShowComponentSearchBox() As Boolean
-            Return ShowComponentSearchBox(Cursor.Position)
-        End Function
 
-        Public Function ShowComponentSearchBox(ByVal at As Point) As Boolean
-            If (EH_InstanceServer.ActiveDefinition IsNot Nothing) Then
-                Dim At_cl As Point = PointToClient(at)
-                Dim At_cv As PointF = Viewport.UnprojectPoint(At_cl)
-                ' Refuses to open when an object is found within 10 of the point; without a
-                ' definition it always opens.
-                Dim AtObj As IEH_DefinitionObject = EH_InstanceServer.ActiveDefinition.FindObject(At_cv, 10)
-                If (AtObj IsNot Nothing) Then Return False
-            End If
-
-            Dim sdlg As New EH_PopupSearchDialog()
-            ' at is in screen coordinates. The dialog is modeless and owned by the parent form.
-            sdlg.BasePoint = at
-            sdlg.Show(FindForm())
-
-            Return True
-        End Function
 
 #End Region
 

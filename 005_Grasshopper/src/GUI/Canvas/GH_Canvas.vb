@@ -10,28 +10,11 @@ Namespace Grasshopper.GUI.Canvas
     Inherits UserControl
 
     Private m_document As GH_Document
-    Private ReadOnly m_viewport As GH_Viewport
-    Private ReadOnly m_painter As GH_Painter
-    Private m_graphics As Graphics
-    Private m_interaction As IGH_MouseInteraction
     Private m_regenTimer As Timer
 
-    Public Event DocumentChanged(ByVal sender As GH_Canvas, ByVal oldDocument As GH_Document, ByVal newDocument As GH_Document)
+    Public Event DocumentChanged(ByVal sender As GH_Canvas, ByVal e As GH_CanvasDocumentChangedEventArgs)
 
-    Public Sub New()
-      SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint Or ControlStyles.OptimizedDoubleBuffer, True)
-      m_viewport = New GH_Viewport()
-      m_painter = New GH_Painter(Me)
-      Instances.OnCanvasCreated(Me)
-    End Sub
 
-    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-      If disposing Then
-        If m_regenTimer IsNot Nothing Then m_regenTimer.Dispose()
-        Instances.OnCanvasDestroyed(Me)
-      End If
-      MyBase.Dispose(disposing)
-    End Sub
 
     ''' <summary>The document shown on this canvas.</summary>
     Public Property Document As GH_Document
@@ -42,8 +25,8 @@ Namespace Grasshopper.GUI.Canvas
         If value Is m_document Then Return
         Dim old As GH_Document = m_document
         m_document = value
-        RaiseEvent DocumentChanged(Me, old, value)
-        Refresh()
+        RaiseEvent DocumentChanged(Me, New GH_CanvasDocumentChangedEventArgs(old, value))
+        Regen()
       End Set
     End Property
 
@@ -53,24 +36,8 @@ Namespace Grasshopper.GUI.Canvas
       End Get
     End Property
 
-    Public ReadOnly Property Viewport As GH_Viewport
-      Get
-        Return m_viewport
-      End Get
-    End Property
 
-    Public ReadOnly Property Painter As GH_Painter
-      Get
-        Return m_painter
-      End Get
-    End Property
 
-    ''' <summary>The surface being drawn on while the canvas paints, with the viewport projection applied.</summary>
-    Public ReadOnly Property Graphics As Graphics
-      Get
-        Return m_graphics
-      End Get
-    End Property
 
     ''' <summary>
     ''' Gets a Graphics of this control, with the viewport projection applied when projected is set.
@@ -78,48 +45,33 @@ Namespace Grasshopper.GUI.Canvas
     ''' </summary>
     Public Function GetGraphicsObject(ByVal projected As Boolean) As Graphics
       Dim g As Graphics = CreateGraphics()
-      If projected Then m_viewport.ApplyProjection(g)
+      If projected Then m_Viewport.ApplyProjection(g)
       Return g
     End Function
 
     ''' <summary>Sets the text rendering of the current surface to suit the zoom level.</summary>
     Public Sub SetSmartTextRenderingHint()
-      If m_graphics Is Nothing Then Return
-      If m_viewport.Zoom < 1.0F Then
-        m_graphics.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
+      If m_Graphics Is Nothing Then Return
+      If m_Viewport.Zoom < 1.0F Then
+        m_Graphics.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
       Else
-        m_graphics.TextRenderingHint = Drawing.Text.TextRenderingHint.ClearTypeGridFit
+        m_Graphics.TextRenderingHint = Drawing.Text.TextRenderingHint.ClearTypeGridFit
       End If
     End Sub
 
-    Public ReadOnly Property IsActiveInteraction As Boolean
-      Get
-        Return m_interaction IsNot Nothing
-      End Get
-    End Property
 
-    ''' <summary>The mouse interaction in progress. Setting a new one ends the old one.</summary>
-    Public Property ActiveInteraction As IGH_MouseInteraction
-      Get
-        Return m_interaction
-      End Get
-      Set(ByVal value As IGH_MouseInteraction)
-        If m_interaction IsNot Nothing AndAlso m_interaction IsNot value Then m_interaction.Destroy()
-        m_interaction = value
-      End Set
-    End Property
 
     ''' <summary>Redraws the canvas after the given delay in milliseconds (at once for 0 or less).</summary>
     Public Sub ScheduleRegen(ByVal delay As Integer)
       If delay <= 0 Then
-        Refresh()
+        Regen()
         Return
       End If
       If m_regenTimer Is Nothing Then
         m_regenTimer = New Timer()
         AddHandler m_regenTimer.Tick, Sub(sender As Object, e As EventArgs)
                                         m_regenTimer.Stop()
-                                        Refresh()
+                                        Regen()
                                       End Sub
       End If
       m_regenTimer.Stop()
@@ -127,26 +79,120 @@ Namespace Grasshopper.GUI.Canvas
       m_regenTimer.Start()
     End Sub
 
-    Protected Overrides Sub OnSizeChanged(ByVal e As EventArgs)
-      MyBase.OnSizeChanged(e)
-      m_viewport.Width = ClientSize.Width
-      m_viewport.Height = ClientSize.Height
+
+
+#Region "Shared state"
+    Private Shared ReadOnly m_canvases As New List(Of GH_Canvas)
+    Private Shared m_fadeZoom As Single = 1.0F
+
+    ''' <summary>All canvases that exist.</summary>
+    Public Shared ReadOnly Property Canvases As List(Of GH_Canvas)
+      Get
+        Return m_canvases
+      End Get
+    End Property
+
+    ''' <summary>Set at load time when the Voronoi warning should be shown once.</summary>
+    Public Shared DisplayVoronoiWarning As Boolean = False
+
+    Public Shared ReadOnly ThumbnailWidth As Integer = 80
+    Public Shared ReadOnly ThumbnailHeight As Integer = 60
+
+    ''' <summary>A checkerboard brush for drawing behind translucent colours.</summary>
+    Public Shared ReadOnly Property TransparentBackground As Brush
+      Get
+        Return New Drawing2D.HatchBrush(Drawing2D.HatchStyle.LargeCheckerBoard, Color.FromArgb(200, 200, 200), Color.White)
+      End Get
+    End Property
+
+    ''' <summary>Opacity (0-255) of details that fade out below a zoom of 0.5.</summary>
+    Public Shared ReadOnly Property ZoomFadeLow As Integer
+      Get
+        Return FadeAlpha(0.25F, 0.5F)
+      End Get
+    End Property
+    ''' <summary>Opacity (0-255) of details that fade out below a zoom of 0.75.</summary>
+    Public Shared ReadOnly Property ZoomFadeMedium As Integer
+      Get
+        Return FadeAlpha(0.5F, 0.75F)
+      End Get
+    End Property
+    ''' <summary>Opacity (0-255) of details that fade out below a zoom of 1.5.</summary>
+    Public Shared ReadOnly Property ZoomFadeHigh As Integer
+      Get
+        Return FadeAlpha(1.0F, 1.5F)
+      End Get
+    End Property
+    Private Shared Function FadeAlpha(ByVal zoom0 As Single, ByVal zoom1 As Single) As Integer
+      If m_fadeZoom <= zoom0 Then Return 0
+      If m_fadeZoom >= zoom1 Then Return 255
+      Return CInt(255 * (m_fadeZoom - zoom0) / (zoom1 - zoom0))
+    End Function
+#End Region
+
+#Region "Drawing state"
+    Private m_drawingMode As GH_CanvasMode = GH_CanvasMode.Draw
+
+    ''' <summary>What the canvas draws for; attributes skip screen-only details otherwise.</summary>
+    Public Property DrawingMode As GH_CanvasMode
+      Get
+        Return m_drawingMode
+      End Get
+      Set(ByVal value As GH_CanvasMode)
+        m_drawingMode = value
+      End Set
+    End Property
+
+    ''' <summary>Raised after the objects are drawn, with the viewport projection still applied.</summary>
+    Public Event CanvasPostPaintObjects(ByVal sender As GH_Canvas)
+    ''' <summary>Raised after the widgets are drawn.</summary>
+    Public Event CanvasPostPaintWidgets(ByVal sender As GH_Canvas)
+
+    ''' <summary>Whether Shift/Control/Alt change the canvas behaviour (off while a solution locks it).</summary>
+    Public Property ModifiersEnabled As Boolean = True
+    ''' <summary>Whether the preview boundary of the document is recorded while drawing.</summary>
+    Public Property RecordPreviewBoundary As Boolean
+    ''' <summary>Whether the last drawing pipeline ran without errors.</summary>
+    Public Property ValidGraphics As Boolean = True
+
+    ''' <summary>Stores a small picture of the canvas as the document thumbnail.</summary>
+    Public Sub UpdateDocumentPreview()
+      If m_document Is Nothing Then Return
+      If ClientSize.Width < 5 OrElse ClientSize.Height < 5 Then Return
+      Dim size As Size = PreviewSize
+      If size.Width <= 0 OrElse size.Height <= 0 Then PreviewSize = New Size(200, 150)
+      Dim preview As Bitmap = CreatePreview()
+      If preview IsNot Nothing Then m_document.Thumbnail = preview
+    End Sub
+#End Region
+
+#Region "Validators and auto-pan"
+    Private ReadOnly m_validators As New GH_CanvasValidatorCollection()
+    Private m_autoPan As GH_AutoPan
+
+    Private m_validatorsAttached As Boolean
+
+    Public Sub AddValidator(ByVal validator As IGH_CanvasValidator)
+      If Not m_validatorsAttached Then
+        m_validators.AddedToCanvas(Me)
+        m_validatorsAttached = True
+      End If
+      m_validators.AddValidator(validator)
     End Sub
 
-    Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
-      m_graphics = e.Graphics
-      Try
-        m_viewport.ComputeProjection()
-        m_viewport.ApplyProjection(m_graphics)
-        m_painter.DrawBackground(m_viewport)
-        If m_document IsNot Nothing Then
-          For channel As Integer = GH_CanvasChannel.First To GH_CanvasChannel.Last
-            m_painter.DrawMiddleGround(m_document, CType(channel, GH_CanvasChannel))
-          Next
-        End If
-      Finally
-        m_graphics = Nothing
-      End Try
+    Public Sub RemoveValidator(ByVal validator As IGH_CanvasValidator)
+      m_validators.RemoveValidator(validator)
     End Sub
+
+    ''' <summary>Starts panning the view while the cursor is near the edge of the canvas.</summary>
+    Public Sub StartAutoPan()
+      If m_autoPan Is Nothing Then m_autoPan = New GH_AutoPan(Me)
+      m_autoPan.Enabled = True
+    End Sub
+
+    Public Sub StopAutoPan()
+      If m_autoPan IsNot Nothing Then m_autoPan.Enabled = False
+    End Sub
+#End Region
   End Class
 End Namespace

@@ -3,7 +3,7 @@ Imports System.Drawing
 Imports System.Windows.Forms
 Imports System.Drawing.Drawing2D
 
-Namespace Grasshopper.GUI.RibbonControl
+Namespace Grasshopper.GUI
 Public Class GH_HorizontalSeparator
   Inherits GH_DoubleBufferedPanel
 

@@ -1,4 +1,4 @@
-Namespace Grasshopper.GUI.RibbonControl
+Namespace Grasshopper.GUI
   ''' <summary>
   ''' Represents a ribbon separator.
   ''' </summary>

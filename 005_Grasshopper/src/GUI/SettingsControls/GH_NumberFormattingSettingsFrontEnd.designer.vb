@@ -29,7 +29,7 @@ Partial Class GH_NumberFormattingSettingsFrontEnd
         Me.SliderENotationLower = New Grasshopper.GUI.Base.GH_Slider()
         Me.Label2 = New System.Windows.Forms.Label()
         Me.Label1 = New System.Windows.Forms.Label()
-        Me.Separator2 = New Grasshopper.GUI.Base.GH_HorizontalSeparator()
+        Me.Separator2 = New Grasshopper.GUI.GH_HorizontalSeparator()
         Me.SliderScientificDecimals = New Grasshopper.GUI.Base.GH_Slider()
         Me.labelScientificDecimals = New System.Windows.Forms.Label()
         Me.CheckPi = New System.Windows.Forms.CheckBox()
@@ -37,7 +37,7 @@ Partial Class GH_NumberFormattingSettingsFrontEnd
         Me.CheckInteger = New System.Windows.Forms.CheckBox()
         Me.FormatIcon = New Grasshopper.GUI.Base.GH_Label()
         Me.labelDecimals = New System.Windows.Forms.Label()
-        Me.Separator1 = New Grasshopper.GUI.Base.GH_HorizontalSeparator()
+        Me.Separator1 = New Grasshopper.GUI.GH_HorizontalSeparator()
         Me.LabelWarning = New System.Windows.Forms.Label()
         Me.ToolTip = New System.Windows.Forms.ToolTip(Me.components)
         Me.TableLayoutPanel1.SuspendLayout()
@@ -371,10 +371,10 @@ Partial Class GH_NumberFormattingSettingsFrontEnd
     Friend WithEvents ToolTip As ToolTip
     Friend WithEvents CheckPi As CheckBox
     Friend WithEvents labelDecimals As Label
-    Friend WithEvents Separator1 As Base.GH_HorizontalSeparator
+    Friend WithEvents Separator1 As GH_HorizontalSeparator
     Friend WithEvents labelScientificDecimals As Label
     Friend WithEvents SliderScientificDecimals As Base.GH_Slider
-    Friend WithEvents Separator2 As Base.GH_HorizontalSeparator
+    Friend WithEvents Separator2 As GH_HorizontalSeparator
     Friend WithEvents LabelWarning As Label
     Friend WithEvents Label2 As Label
     Friend WithEvents Label1 As Label

@@ -90,7 +90,7 @@ Namespace Grasshopper.Kernel.Expressions
     ''' The coordinates are not rounded, unlike the plane string. For example, (1, 2.5, 0) formats
     ''' as "{1, 2.5, 0}".
     ''' </summary>
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements IGH_Goo.ToString
       Return String.Format("{{{0}, {1}, {2}}}", X, Y, Z)
     End Function
     Public Function Write(ByVal writer As GH_IO.Serialization.GH_IWriter) As Boolean Implements GH_IO.Serialization.IGH_Writeable.Write

@@ -2,14 +2,17 @@ Imports Grasshopper.Kernel
 Imports System.Windows.Forms
 Imports Grasshopper.GUI.Canvas
 Imports GH_IO.Serialization
-Imports RMA.Rhino
-Imports RMA.OpenNURBS
+Imports Rhino
+Imports Rhino.Geometry
+Imports Rhino.DocObjects
 Imports GH_Types = Grasshopper.Kernel.Types
 
 Namespace Grasshopper.Kernel.Parameters
 
     Public Class Param_Curve
         Inherits Grasshopper.Kernel.GH_PersistentGeometryParam(Of Grasshopper.Kernel.Types.GH_Curve)
+        Implements IGH_PreviewObject
+        Implements IGH_BakeAwareObject
 
         ''' <summary>
         ''' When True, every collected curve is given the domain 0 to 1. Toggled from the menu and
@@ -18,45 +21,24 @@ Namespace Grasshopper.Kernel.Parameters
         Protected m_UnitDomain As Boolean = False
 
         Public Sub New()
-            MyBase.New(New GH_InstanceDescription("Curve", "Crv", "Represents a list of 3D Curves", "Params", "Geometry"), False)
+            MyBase.New(New GH_InstanceDescription("Curve", "Crv", "Represents a list of 3D Curves", "Params", "Geometry"))
         End Sub
 
         Protected Overrides Function InstantiateT() As GH_Types.GH_Curve
             Return New GH_Types.GH_Curve
         End Function
 
-        Protected Overrides Function Prompt_Singular(ByRef value As GH_Types.GH_Curve) As IRhinoCommand.result
-            Dim ids As List(Of GH_Types.GH_Curve) = Types.GH_Curve.GetCurve("Curve object to reference", False, False)
-            If ids Is Nothing Then Return IRhinoCommand.result.cancel
-            If ids.Count = 1 Then
-                value = ids(0)
-                Return IRhinoCommand.result.success
-            End If
-
-            Return IRhinoCommand.result.failure
+        Protected Overrides Function Prompt_Singular(ByRef value As GH_Types.GH_Curve) As GH_GetterResult
+            value = Getters.GH_CurveGetter.GetCurve()
+            If value Is Nothing Then Return GH_GetterResult.cancel
+            Return GH_GetterResult.success
         End Function
 
-        Protected Overrides Function Prompt_Plural(ByVal value As System.Collections.Generic.List(Of GH_Types.GH_Curve)) As IRhinoCommand.result
-            Dim ids As List(Of GH_Types.GH_Curve) = Types.GH_Curve.GetCurve("Curve objects to reference", False, True)
-            If ids Is Nothing Then Return IRhinoCommand.result.cancel
-            If ids.Count = 0 Then Return IRhinoCommand.result.cancel
-            value.AddRange(ids)
-
-            Return IRhinoCommand.result.success
-        End Function
-
-        Protected Overrides Function CreatePreviewBucket() As Grasshopper.Display.IGH_ConduitBucket
-            Dim crvs As New List(Of OnCurve)
-
-            For Each crv As GH_Types.GH_Curve In m_VolatileData
-                If crv Is Nothing Then Continue For
-                If crv.Curve Is Nothing Then Continue For
-                crvs.Add(crv.Curve)
-            Next
-
-            Dim bucket As New Grasshopper.Display.GH_CurveBucket(Me, crvs)
-
-            Return bucket
+        Protected Overrides Function Prompt_Plural(ByRef values As List(Of GH_Types.GH_Curve)) As GH_GetterResult
+            values = Getters.GH_CurveGetter.GetCurves()
+            If values Is Nothing Then Return GH_GetterResult.cancel
+            If values.Count = 0 Then Return GH_GetterResult.cancel
+            Return GH_GetterResult.success
         End Function
 
         Public Overrides ReadOnly Property TypeName() As String
@@ -71,33 +53,41 @@ Namespace Grasshopper.Kernel.Parameters
             End Get
         End Property
 
-        Protected Overrides ReadOnly Property Internal_Icon_24x24() As System.Drawing.Bitmap
+        Protected Overrides ReadOnly Property Icon() As System.Drawing.Bitmap
             Get
-                Return My.Resources.Default_24x24_CurveParameter
+                Return My.Resources.Res_ObjectIcons.Param_Curve_24x24
             End Get
         End Property
 
-        Public Overrides ReadOnly Property IsPreviewCapable() As Boolean
+        Public ReadOnly Property IsPreviewCapable() As Boolean Implements IGH_PreviewObject.IsPreviewCapable
             Get
                 Return True
             End Get
         End Property
 
-        Public Overrides Sub Menu_AppendDerivedItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
-            MyBase.Menu_AppendDerivedItems(iMenu)
+        Public Overrides Sub AppendAdditionalMenuItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
+            MyBase.AppendAdditionalMenuItems(iMenu)
 
             ' Reparameterize is only offered on inputs; output parameters return here after the
             ' base items.
             If Kind = GH_ParamKind.output Then Return
 
             GH_DocumentObject.Menu_AppendSeparator(iMenu)
-            GH_DocumentObject.Menu_AppendGenericMenuItem(iMenu, "Reparameterize", AddressOf Menu_ReparameterizeClicked, Nothing, Nothing, True, m_UnitDomain)
+            GH_DocumentObject.Menu_AppendItem(iMenu, "Reparameterize", AddressOf Menu_ReparameterizeClicked, My.Resources.Res_ContextMenu.Modifier_Normalise_16x16, True, m_UnitDomain)
         End Sub
+
+        Public Overrides ReadOnly Property StateTags As GH_StateTagList
+            Get
+                Dim tags As GH_StateTagList = MyBase.StateTags
+                If m_UnitDomain Then tags.Add(New GH_StateTag_Reparameterize())
+                Return tags
+            End Get
+        End Property
 
         Private Sub Menu_ReparameterizeClicked(ByVal sender As Object, ByVal e As System.EventArgs)
             ' The undo record is taken before the flag flips, so undoing restores the previous
             ' setting.
-            RecordGenericObjectUndoEvent("Reparameterize")
+            RecordUndoEvent("Reparameterize")
 
             m_UnitDomain = Not m_UnitDomain
             ' Expiring the solution recollects the data, so OnVolatileDataCollected applies or
@@ -128,7 +118,7 @@ Namespace Grasshopper.Kernel.Parameters
 
             If Me.m_UnitDomain = False Then Return
 
-            For Each branch As List(Of GH_Types.GH_Curve) In Me.m_VolatileData.Branches
+            For Each branch As List(Of GH_Types.GH_Curve) In Me.m_data.Branches
                 ' An indexed loop lets items be replaced in the branch while iterating over it.
                 For i As Integer = 0 To branch.Count - 1
                     Dim crv As GH_Types.GH_Curve = branch(i)
@@ -139,12 +129,12 @@ Namespace Grasshopper.Kernel.Parameters
                     ' Curves already at exactly 0 to 1 are kept as they are. A curve with domain 0
                     ' to 2π, for example, is rescaled so that its midpoint parameter π becomes
                     ' 0.5.
-                    If crv.Curve.Domain().m_t(0) = 0 AndAlso crv.Curve.Domain().m_t(1) = 1 Then Continue For
+                    If crv.Value.Domain.Min = 0 AndAlso crv.Value.Domain.Max = 1 Then Continue For
 
                     ' The domain is set on the result of DuplicateCurve, never on crv itself, and
                     ' that result takes crv's place in the branch.
                     Dim crv2 As GH_Types.GH_Curve = crv.DuplicateCurve
-                    crv2.Curve.SetDomain(0, 1)
+                    crv2.Value.Domain = New Interval(0, 1)
 
                     branch(i) = crv2
                 Next
@@ -180,6 +170,42 @@ Namespace Grasshopper.Kernel.Parameters
 
             Return rc
         End Function
+
+#Region "preview and bake"
+        Private m_hidden As Boolean = False
+        Public Property Hidden() As Boolean Implements IGH_PreviewObject.Hidden
+            Get
+                Return m_hidden
+            End Get
+            Set(value As Boolean)
+                m_hidden = value
+            End Set
+        End Property
+        Public ReadOnly Property ClippingBox() As BoundingBox Implements IGH_PreviewObject.ClippingBox
+            Get
+                Return Preview_ComputeClippingBox()
+            End Get
+        End Property
+        Public Sub DrawViewportMeshes(args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportMeshes
+        End Sub
+        Public Sub DrawViewportWires(args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportWires
+            Preview_DrawWires(args)
+        End Sub
+
+        Public ReadOnly Property IsBakeCapable() As Boolean Implements IGH_BakeAwareObject.IsBakeCapable
+            Get
+                Return Not m_data.IsEmpty
+            End Get
+        End Property
+        Public Sub BakeGeometry(doc As RhinoDoc, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
+            BakeGeometry(doc, Nothing, obj_ids)
+        End Sub
+        Public Sub BakeGeometry(doc As RhinoDoc, att As ObjectAttributes, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
+            Dim bake_utility As New GH_BakeUtility(OnPingDocument())
+            bake_utility.BakeObjects(m_data, att, doc)
+            obj_ids.AddRange(bake_utility.BakedIds)
+        End Sub
+#End Region
     End Class
 
 End Namespace

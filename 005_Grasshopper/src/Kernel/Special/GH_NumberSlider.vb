@@ -16,6 +16,10 @@ Namespace Grasshopper.Kernel.Special
     Public Class GH_NumberSliderPublishProxy
       Inherits Grasshopper.GUI.RemotePanel.RcpDocumentObjectItem(Of GH_NumberSlider)
 
+      Public Sub New(ByVal owner As GH_NumberSlider)
+        MyBase.New(owner)
+      End Sub
+
     End Class
 
 #End Region

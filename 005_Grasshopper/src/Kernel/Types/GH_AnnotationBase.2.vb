@@ -79,6 +79,16 @@ Namespace Grasshopper.Kernel.Types
     End Function
 
 #Region "properties"
+    ''' <summary>
+    ''' A copy of this annotation goo, of the same derived type.
+    ''' </summary>
+    Public MustOverride Function DuplicateAnnotation() As GH_AnnotationBase
+
+    ''' <summary>
+    ''' The annotation geometry type this goo holds; casts accept only geometry of this type.
+    ''' </summary>
+    Protected MustOverride ReadOnly Property ValueType As Type
+
     Public Overrides Function Duplicate() As IGH_Goo
       Return DuplicateAnnotation()
     End Function

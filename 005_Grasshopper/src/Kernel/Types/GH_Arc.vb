@@ -83,7 +83,7 @@ Namespace Grasshopper.Kernel.Types
     ''' <summary>
     ''' IGH_Goo override.
     ''' </summary>
-    ReadOnly Property IsValid As Boolean Implements IGH_Goo.IsValid
+    Public Overrides ReadOnly Property IsValid As Boolean
       Get
         ' The arc's own validity rule decides; IsValidWhyNot gives the matching explanation text.
         Return m_value.IsValid
@@ -268,7 +268,7 @@ Namespace Grasshopper.Kernel.Types
 
     End Function
 
-    Public ReadOnly Property ClippingBox As BoundingBox
+    Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         ' This is the untransformed bounding box, the same as Boundingbox.
         Return Me.Boundingbox

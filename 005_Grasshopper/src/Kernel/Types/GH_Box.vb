@@ -453,9 +453,11 @@ Namespace Grasshopper.Kernel.Types
       obj_guid = doc.Objects.Add(rhinoObject, att)
       Return True
     End Function
-    Public Function get_ClippingBox() As BoundingBox
-      Return Me.Boundingbox
-    End Function
+    Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
+      Get
+        Return Me.Boundingbox
+      End Get
+    End Property
     Public Sub DrawViewportMeshes(ByVal args As GH_PreviewMeshArgs) _
            Implements IGH_PreviewData.DrawViewportMeshes
       ' The mesh is built once and reused across redraws until ClearCaches disposes of it.

@@ -456,7 +456,7 @@ Namespace Grasshopper.Kernel.Types
     ''' <summary>
     ''' Gets the clipping box of this object.
     ''' </summary>
-    Public ReadOnly Property ClippingBox As BoundingBox
+    Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         If (Not IsGeometryLoaded) Then Return BoundingBox.Empty
         Return m_value.GetBoundingBox(False)

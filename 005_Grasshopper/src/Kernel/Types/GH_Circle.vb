@@ -139,7 +139,7 @@ Namespace Grasshopper.Kernel.Types
       obj_guid = doc.Objects.AddCircle(m_value, att)
       Return True
     End Function
-    Public ReadOnly Property ClippingBox As BoundingBox
+    Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         Return Me.Boundingbox
       End Get

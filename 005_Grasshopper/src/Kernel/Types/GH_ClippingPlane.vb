@@ -213,7 +213,7 @@ Namespace Grasshopper.Kernel.Types
       End If
       Return IsGeometryLoaded
     End Function
-    Private Function LoadGeometry(objRef As ObjRef) As Boolean
+    Private Overloads Function LoadGeometry(objRef As ObjRef) As Boolean
 
       ' Cleared first so that a failed lookup leaves no stale geometry behind.
       ClearCaches()
@@ -448,7 +448,7 @@ Namespace Grasshopper.Kernel.Types
 
 #Region "drawing methods"
 
-    Public ReadOnly Property ClippingBox As BoundingBox
+    Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         Dim box As New BoundingBox(Boundingbox.Min, Boundingbox.Max)
         ' Inflates by one unit on every side. Example: a box from 0 to 10 becomes -1 to 11.

@@ -370,7 +370,7 @@ Namespace Grasshopper.Kernel.Types
 #End Region
 
 #Region "Previews"
-    Public ReadOnly Property ClippingBox() As BoundingBox
+    Public ReadOnly Property ClippingBox() As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         Return Boundingbox
       End Get

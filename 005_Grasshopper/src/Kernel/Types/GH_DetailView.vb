@@ -281,7 +281,7 @@ Namespace Grasshopper.Kernel.Types
 #End Region
 
 #Region "Previews"
-    Public ReadOnly Property ClippingBox() As BoundingBox
+    Public ReadOnly Property ClippingBox() As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         ' Uses the faster, non-accurate bounding box. With no value the box is Empty.
         Return If(m_value?.GetBoundingBox(False), Global.Rhino.Geometry.BoundingBox.Empty)

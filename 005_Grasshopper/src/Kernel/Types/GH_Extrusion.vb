@@ -557,7 +557,7 @@ Namespace Grasshopper.Kernel.Types
       Return m_meshes.Any(Function(x) x.Faces.Count > 0)
     End Function
 
-    Public ReadOnly Property ClippingBox As BoundingBox
+    Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         If Not IsGeometryLoaded Then Return BoundingBox.Empty
         Return m_value.GetBoundingBox(False)

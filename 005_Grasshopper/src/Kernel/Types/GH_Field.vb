@@ -371,7 +371,7 @@ Namespace Grasshopper.Kernel.Types
 #End Region
 
 #Region "serialization"
-    Public Function Write(writer As GH_IWriter) As Boolean
+    Public Function Write(writer As GH_IWriter) As Boolean Implements GH_ISerializable.Write
       writer.SetInt32("Count", m_elements.Count)
       For i As Integer = 0 To m_elements.Count - 1
         ' Ids and element chunks share index i. Read pairs them by that index.
@@ -381,7 +381,7 @@ Namespace Grasshopper.Kernel.Types
       Next
       Return True
     End Function
-    Public Function Read(reader As GH_IReader) As Boolean
+    Public Function Read(reader As GH_IReader) As Boolean Implements GH_ISerializable.Read
       m_elements.Clear()
       Dim n As Integer = 0
       reader.TryGetInt32("Count", n)
@@ -450,7 +450,7 @@ Namespace Grasshopper.Kernel.Types
 
 #Region " IGH_PreviewData "
 
-    Public ReadOnly Property ClippingBox As BoundingBox
+    Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         Dim bbox As BoundingBox = BoundingBox.Empty
         For Each ele As IGH_FieldElement In m_elements
@@ -529,6 +529,14 @@ Namespace Grasshopper.Kernel.Types
 
 #Region " IO "
 
+    ''' <summary>
+    ''' Identifies the element class; saved fields store it to rebuild their elements.
+    ''' </summary>
+    Public MustOverride ReadOnly Property ElementGuid As Guid
+    ''' <summary>
+    ''' The region this element acts on.
+    ''' </summary>
+    Public MustOverride ReadOnly Property BoundingBox As BoundingBox
     Public MustOverride Function Duplicate() As IGH_FieldElement Implements IGH_FieldElement.Duplicate
     Public Overridable Function Write(writer As GH_IWriter) As Boolean Implements IGH_FieldElement.Write
       Dim chunk As GH_IWriter = writer.CreateChunk("Limits")
@@ -558,7 +566,7 @@ Namespace Grasshopper.Kernel.Types
 #End Region
 
 #Region " IPreviewData "
-    Public Overridable ReadOnly Property ClippingBox As BoundingBox
+    Public Overridable ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         Return BoundingBox
       End Get

@@ -157,7 +157,7 @@ Namespace Grasshopper.Kernel.Types
         ''' <summary>
         ''' Get a bounding box that encloses every drawn aspect of this object.
         ''' </summary>
-        Public ReadOnly Property ClippingBox() As BoundingBox
+        Public ReadOnly Property ClippingBox() As BoundingBox Implements IGH_PreviewData.ClippingBox
             Get
                 Dim bb As BoundingBox = BoundingBox.Empty
                 For Each geo As IGH_GeometricGoo In _objects
@@ -211,7 +211,7 @@ Namespace Grasshopper.Kernel.Types
             End Get
         End Property
 
-        Public Overrides Function ToString() As String
+        Public Overrides Function ToString() As String Implements IGH_Goo.ToString
             If Not String.IsNullOrEmpty(Name) Then
                 ' With a name, the name is shown in brackets. Note that the placeholders are
                 ' swapped in the last case: {1} is the name and {0} is the count.

@@ -30,7 +30,7 @@ Namespace Grasshopper.Kernel.Types
         ''' <summary>
         ''' The base implementation does nothing. Derived proxies may override it.
         ''' </summary>
-        Public Overridable Sub Construct()
+        Public Overridable Sub Construct() Implements IGH_GooProxy.Construct
         End Sub
 
         <Browsable(False)>
@@ -74,7 +74,7 @@ Namespace Grasshopper.Kernel.Types
         End Function
 
         <Browsable(False)>
-        Public Property UserString() As String
+        Public Property UserString() As String Implements IGH_GooProxy.UserString
             Get
                 ' Until a string is set, this mirrors FormatInstance. Setting Nothing restores
                 ' that fallback.
@@ -90,7 +90,7 @@ Namespace Grasshopper.Kernel.Types
 
         <Description("Validity of target data")>
         <Category("Misc")>
-        Public Overridable ReadOnly Property Valid() As Boolean
+        Public Overridable ReadOnly Property Valid() As Boolean Implements IGH_GooProxy.Valid
             Get
                 Return m_owner.IsValid
             End Get

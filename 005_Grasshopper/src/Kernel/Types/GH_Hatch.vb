@@ -335,7 +335,7 @@ Namespace Grasshopper.Kernel.Types
     ''' the object is gone or is not a hatch, m_value ends as Nothing and those settings keep their
     ''' reset values.
     ''' </summary>
-    Private Function LoadGeometry(ByVal objRef As ObjRef) As Boolean
+    Private Overloads Function LoadGeometry(ByVal objRef As ObjRef) As Boolean
       'Clear all previous data
       ClearCaches()
 
@@ -536,7 +536,7 @@ Namespace Grasshopper.Kernel.Types
     ''' <summary>
     ''' Clipping uses the same box, built from the first outer boundary.
     ''' </summary>
-    Public ReadOnly Property ClippingBox As BoundingBox
+    Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         Return Me.Boundingbox
       End Get

@@ -121,7 +121,7 @@ Namespace Grasshopper.Kernel.Types
 #End Region
 
 #Region " Presentation "
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements IGH_Goo.ToString
       ' The sign moves into the letter, so zero shows as E and N. For example, (-3.456, 51.5)
       ' gives "3.46°W, 51.5°N", the layout CastFrom step 3 parses.
       Dim E As String = "E", N As String = "N"

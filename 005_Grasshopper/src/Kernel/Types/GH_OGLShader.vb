@@ -152,7 +152,7 @@ Namespace Grasshopper.Kernel.Types
             Return RDK_GL_Result.success
         End Function
 
-        Public Overrides Function ToString() As String
+        Public Overrides Function ToString() As String Implements IGH_Goo.ToString
             ' Gives, for example, "RDK Material (Glass)" for a referenced shader named Glass, or
             ' "Material" for an unnamed plain one.
             Dim pre As String = String.Empty

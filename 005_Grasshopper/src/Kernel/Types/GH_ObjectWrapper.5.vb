@@ -370,6 +370,20 @@ Namespace Grasshopper.Kernel.Types
         Return (False)
       End Function
 
+      Public ReadOnly Property TypeName As String Implements IGH_GooProxy.TypeName
+        Get
+          If m_data Is Nothing Then Return "Generic"
+          Return m_data.TypeName
+        End Get
+      End Property
+
+      Public ReadOnly Property TypeDescription As String Implements IGH_GooProxy.TypeDescription
+        Get
+          If m_data Is Nothing Then Return "Generic data"
+          Return m_data.TypeDescription
+        End Get
+      End Property
+
       Public ReadOnly Property IsParsable As Boolean Implements IGH_GooProxy.IsParsable
         Get
           Return (False)

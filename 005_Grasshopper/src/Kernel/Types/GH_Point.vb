@@ -201,7 +201,7 @@ Namespace Grasshopper.Kernel.Types
     ''' <summary>
     ''' Returns a string that represents this instance.
     ''' </summary>
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements IGH_Goo.ToString
       Return GH_Format.FormatPoint(Me)
     End Function
 
@@ -528,7 +528,7 @@ Namespace Grasshopper.Kernel.Types
 
       Return brp.Faces(Me.ReferenceIndex())
     End Function
-    Public Sub ClearCaches()
+    Public Sub ClearCaches() Implements IGH_GeometricGoo.ClearCaches
       If Not m_refdata Is Nothing Then
         ' For the coordinate type, m_value is the data itself, so it must not be cleared.
         If (m_refdata.m_RefType <> GH_PointRefType.coordinate) Then
@@ -835,7 +835,7 @@ Namespace Grasshopper.Kernel.Types
 
 #Region "IGH_PreviewData Members"
 
-    Public ReadOnly Property ClippingBox() As Rhino.Geometry.BoundingBox
+    Public ReadOnly Property ClippingBox() As Rhino.Geometry.BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         Return Me.Boundingbox()
       End Get

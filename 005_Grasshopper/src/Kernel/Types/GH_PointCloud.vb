@@ -172,7 +172,7 @@ Namespace Grasshopper.Kernel.Types
     ''' the object is missing or is not a point cloud, m_value ends as Nothing and this returns
     ''' False.
     ''' </summary>
-    Private Function LoadGeometry(objRef As ObjRef) As Boolean
+    Private Overloads Function LoadGeometry(objRef As ObjRef) As Boolean
 
       ClearCaches()
 
@@ -254,7 +254,7 @@ Namespace Grasshopper.Kernel.Types
       Return True
     End Function
 
-    Public ReadOnly Property ClippingBox() As BoundingBox
+    Public ReadOnly Property ClippingBox() As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         Return Me.Boundingbox
       End Get

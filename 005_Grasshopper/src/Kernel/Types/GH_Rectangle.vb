@@ -191,7 +191,7 @@ Namespace Grasshopper.Kernel.Types
       Return True
     End Function
 
-    Public ReadOnly Property ClippingBox() As BoundingBox
+    Public ReadOnly Property ClippingBox() As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         Return Me.Boundingbox
       End Get

@@ -294,7 +294,7 @@ Namespace Grasshopper.Kernel.Types
       Return IsGeometryLoaded
     End Function
 
-    Private Function LoadGeometry(objectRef As ObjRef) As Boolean
+    Private Overloads Function LoadGeometry(objectRef As ObjRef) As Boolean
       ClearCaches()
       ' When the held ObjRef itself is passed in, it must not be disposed. Any other held one is
       ' replaced and disposed.
@@ -559,7 +559,7 @@ Namespace Grasshopper.Kernel.Types
       Return m_meshes.Any(Function(x) x.Faces.Count > 0)
     End Function
 
-    Public ReadOnly Property ClippingBox As RhinoC.BoundingBox
+    Public ReadOnly Property ClippingBox As RhinoC.BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         If Not IsGeometryLoaded Then Return RhinoC.BoundingBox.Empty
         Return m_value.GetBoundingBox(False)

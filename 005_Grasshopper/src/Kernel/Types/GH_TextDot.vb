@@ -294,7 +294,7 @@ Namespace Grasshopper.Kernel.Types
       Return Me.IsGeometryLoaded
     End Function
 
-    Private Function LoadGeometry(objRef As ObjRef) As Boolean
+    Private Overloads Function LoadGeometry(objRef As ObjRef) As Boolean
       ' Clearing first means a failed lookup leaves m_value Nothing rather than stale geometry.
       ClearCaches()
 
@@ -421,7 +421,7 @@ Namespace Grasshopper.Kernel.Types
 
 #Region " IGH_PreviewData Members "
 
-    Public ReadOnly Property ClippingBox As BoundingBox
+    Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         Return Me.Boundingbox
       End Get

@@ -4,7 +4,7 @@ Namespace Grasshopper.Kernel.Undo
 ''' <summary>
 ''' Records a persistent parameter's data. Undo and Redo both swap it with the current data.
 ''' </summary>
-Public Class GH_UndoAction_PersistentDataChanged(Of T As IGH_Goo)
+Public Class GH_UndoAction_PersistentDataChanged(Of T As {Class, IGH_Goo})
     Inherits GH_ObjectUndoAction
 
 #Region "members"

@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
 
+using Rhino.Runtime.Code.Environments;
+
 namespace Rhino.Runtime.Code.Languages.Roslyn
 {
   /// <summary>
@@ -26,9 +28,15 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
       lock (registry)
         if (registry.OfIdentity(Identity) is null)
           registry.Register(new CSharpLanguage());
+
+      // The packages a .NET script names come from NuGet.
+      lock (RhinoCode.PackageEnvirons)
+        if (RhinoCode.PackageEnvirons.OfIdentity(NuGetEnvirons.User.Id) is null)
+          RhinoCode.PackageEnvirons.Register(NuGetEnvirons.User);
     }
 
     public override LanguageIdentity Id => Identity;
+    public override ISupport Support { get; } = new CSharpSupport();
     public override IEnumerable<ILanguageSpecifier> Specifiers => s_specifiers;
     public override CSharpScriptCode CreateCode() => new CSharpScriptCode(this);
     public override LanguageStoredLibrary CreateLibrary(Uri uri) => LanguageStoredLibrary.Empty;

@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
 
+using Rhino.Runtime.Code.Environments;
+
 namespace Rhino.Runtime.Code.Languages.Roslyn
 {
   /// <summary>
@@ -25,6 +27,11 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
       lock (registry)
         if (registry.OfIdentity(Identity) is null)
           registry.Register(new VBLanguage());
+
+      // The packages a .NET script names come from NuGet.
+      lock (RhinoCode.PackageEnvirons)
+        if (RhinoCode.PackageEnvirons.OfIdentity(NuGetEnvirons.User.Id) is null)
+          RhinoCode.PackageEnvirons.Register(NuGetEnvirons.User);
     }
 
     public override LanguageIdentity Id => Identity;

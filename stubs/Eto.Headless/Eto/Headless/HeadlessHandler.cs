@@ -34,6 +34,18 @@ namespace Eto.Headless
         case "ID": return null;
         case "Width": return ((Drawing.Size)Get("Size", typeof(Drawing.Size))).Width;
         case "Height": return ((Drawing.Size)Get("Size", typeof(Drawing.Size))).Height;
+        // a grid's selected items are the items of its data store at its selected rows
+        case "SelectedItems":
+          if (type == typeof(IEnumerable<object>) && Get("DataStore", typeof(object)) is System.Collections.IEnumerable store)
+          {
+            var items = new List<object>();
+            foreach (var item in store) items.Add(item);
+            var selected = new List<object>();
+            foreach (var row in (IEnumerable<int>)Get("SelectedRows", typeof(IEnumerable<int>)))
+              if (row >= 0 && row < items.Count) selected.Add(items[row]);
+            return selected;
+          }
+          break;
       }
       // a control answers the system font until one is set, and a font its family, as on a real platform
       if (type == typeof(Drawing.Font) || type == typeof(Drawing.FontFamily))
@@ -119,6 +131,35 @@ namespace Eto.Headless
         case "TryGetObject":
           args[2] = null;
           return false;
+        // a grid keeps its selected rows (one row unless it allows more)
+        case "SelectRow":
+          if (args.Length == 1 && args[0] is int row)
+          {
+            var rows = new List<int>();
+            if ((bool)Get("AllowMultipleSelection", typeof(bool)))
+              rows.AddRange((IEnumerable<int>)Get("SelectedRows", typeof(IEnumerable<int>)));
+            rows.Remove(row);
+            if (row >= 0) rows.Add(row);
+            Set("SelectedRows", rows.ToArray());
+            return null;
+          }
+          break;
+        case "UnselectRow":
+          if (args.Length == 1 && args[0] is int unselected)
+          {
+            var rows = new List<int>((IEnumerable<int>)Get("SelectedRows", typeof(IEnumerable<int>)));
+            rows.RemoveAll(r => r == unselected);
+            Set("SelectedRows", rows.ToArray());
+            return null;
+          }
+          break;
+        case "UnselectAll":
+          if (args.Length == 0 && Get("SelectedRows", typeof(IEnumerable<int>)) is IEnumerable<int>)
+          {
+            Set("SelectedRows", new int[0]);
+            return null;
+          }
+          break;
       }
       return DefaultOf(method.ReturnType);
     }

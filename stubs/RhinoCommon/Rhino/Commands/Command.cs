@@ -46,6 +46,11 @@ namespace Rhino.Commands
       finally
       {
         s_running.Remove(this);
+        if (s_running.Count == 0)
+        {
+          foreach (var picked in Rhino.Input.Custom.GetObject.PostSelected) (picked.Document?.Objects.FindId(picked.Id) ?? picked).Select(false);
+          Rhino.Input.Custom.GetObject.PostSelected.Clear();
+        }
         EndCommand?.Invoke(this, new CommandEventArgs(this, doc, rc));
       }
     }
@@ -53,6 +58,8 @@ namespace Rhino.Commands
     static readonly System.Collections.Generic.List<Command> s_running = new System.Collections.Generic.List<Command>();
     /// <summary>True while a command runs.</summary>
     public static bool InCommand() { return s_running.Count > 0; }
+    /// <summary>Ids of the running commands, outermost first.</summary>
+    public static Guid[] GetCommandStack() { return s_running.ConvertAll(c => c.Id).ToArray(); }
     public static bool InScriptRunnerCommand() { return false; }
     public static event EventHandler<CommandEventArgs> BeginCommand;
     public static event EventHandler<CommandEventArgs> EndCommand;

@@ -39,6 +39,16 @@ namespace Rhino.Display
     public double BackShine { get; set; }
     public double BackTransparency { get; set; }
     public bool IsTwoSided { get; set; }
+    readonly System.Collections.Generic.Dictionary<DocObjects.TextureType, DocObjects.Texture> m_textures = new System.Collections.Generic.Dictionary<DocObjects.TextureType, DocObjects.Texture>();
+    DocObjects.Texture Get(DocObjects.TextureType t) { m_textures.TryGetValue(t, out var x); return x; }
+    public DocObjects.Texture GetBitmapTexture(bool front) { return Get(DocObjects.TextureType.Bitmap); }
+    public bool SetBitmapTexture(DocObjects.Texture texture, bool front) { m_textures[DocObjects.TextureType.Bitmap] = texture; return texture != null; }
+    public DocObjects.Texture GetBumpTexture(bool front) { return Get(DocObjects.TextureType.Bump); }
+    public bool SetBumpTexture(DocObjects.Texture texture, bool front) { m_textures[DocObjects.TextureType.Bump] = texture; return texture != null; }
+    public DocObjects.Texture GetEnvironmentTexture(bool front) { return Get(DocObjects.TextureType.Emap); }
+    public bool SetEnvironmentTexture(DocObjects.Texture texture, bool front) { m_textures[DocObjects.TextureType.Emap] = texture; return texture != null; }
+    public DocObjects.Texture GetTransparencyTexture(bool front) { return Get(DocObjects.TextureType.Transparency); }
+    public bool SetTransparencyTexture(DocObjects.Texture texture, bool front) { m_textures[DocObjects.TextureType.Transparency] = texture; return texture != null; }
     public void Dispose() { }
   }
 }

@@ -22,6 +22,15 @@ namespace Rhino.Display
     public bool PatternAutoscale { get; set; } = true;
     public float PatternOffset { get; set; }
     public bool PatternBySegment { get; set; }
+    public float PatternScale { get; set; } = 1f;
+    public bool PatternLengthInWorldUnits { get; set; }
+    Geometry.Point2d[] m_taper;
+    /// <summary>Width along the curve: x is the normalized position, y the width there.</summary>
+    public void SetTaper(float startThickness, Geometry.Point2d taperPoint, float endThickness)
+    {
+      m_taper = new[] { new Geometry.Point2d(0, startThickness), taperPoint, new Geometry.Point2d(1, endThickness) };
+    }
+    public Geometry.Point2d[] TaperPoints => m_taper == null ? new Geometry.Point2d[0] : (Geometry.Point2d[])m_taper.Clone();
     public DocObjects.CoordinateSystem PatternLengthSpace { get; set; } = DocObjects.CoordinateSystem.Screen;
     public float[] PatternAsArray => (float[])m_pattern.Clone();
     public void SetPattern(IEnumerable<float> dashesAndGaps) { m_pattern = dashesAndGaps?.ToArray() ?? new float[0]; }

@@ -50,6 +50,7 @@ namespace Rhino.Display
     public DocObjects.ConstructionPlane GetConstructionPlane() { return new DocObjects.ConstructionPlane { Plane = m_cplane }; }
     public void PushConstructionPlane(DocObjects.ConstructionPlane cplane) { if (cplane != null) m_cplane = cplane.Plane; }
     public void SetConstructionPlane(Plane plane) { m_cplane = plane; }
+    public void SetConstructionPlane(DocObjects.ConstructionPlane cplane) { if (cplane != null) m_cplane = cplane.Plane; }
     public bool ZoomExtents() { return true; }
     public bool ZoomBoundingBox(BoundingBox box) { return box.IsValid; }
     public Plane GetFrustumNearPlane() { return new Plane(CameraLocation, CameraDirection); }

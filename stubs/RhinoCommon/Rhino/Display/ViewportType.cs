@@ -5,6 +5,11 @@ namespace Rhino.Display
   {
     StandardModelingViewport = 0,
     PageViewMainViewport = 1,
-    DetailViewport = 2
+    DetailViewport = 2,
+    Model = StandardModelingViewport,
+    Standard = StandardModelingViewport,
+    StandardViewport = StandardModelingViewport,
+    Page = PageViewMainViewport,
+    Detail = DetailViewport
   }
 }

@@ -51,6 +51,9 @@ namespace Rhino.Display
         s_modes[id] = new BuiltIn(id, name);
     }
 
+    /// <summary>Whether the mode's own options are offered (the panels here stand for them).</summary>
+    public bool UserInterfaceEnabled { get; private set; } = true;
+    public void EnableUserInterface(bool enable) { UserInterfaceEnabled = enable; }
     public static VisualAnalysisMode Find(Guid id) { s_modes.TryGetValue(id, out var m); return m; }
     public static VisualAnalysisMode Find(Type t) { return Find(t.GUID); }
     public static VisualAnalysisMode Register(Type customAnalysisModeType)
@@ -64,8 +67,13 @@ namespace Rhino.Display
     /// <summary>Rebuilds the analysis meshes of the objects in the mode: nothing to rebuild here.</summary>
     public static void AdjustAnalysisMeshes(RhinoDoc doc, Guid analysisModeId) { }
 
-    /// <summary>Edge continuity display settings.</summary>
-    public static int EdgeContinuityMode { get; set; }
+    /// <summary>What the edge continuity display shows.</summary>
+    public enum EdgeContinuityMode
+    {
+      Distance = 0,
+      Tangency = 1,
+      Curvature = 2
+    }
     static double s_curv_min = 0, s_curv_max = 1;
     public static void SetCurvatureColorRange(double min, double max) { s_curv_min = min; s_curv_max = max; }
     public static Geometry.Interval CurvatureColorAutoRange() { return new Geometry.Interval(s_curv_min, s_curv_max); }

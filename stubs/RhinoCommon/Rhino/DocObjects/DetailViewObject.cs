@@ -8,6 +8,13 @@ namespace Rhino.DocObjects
     public Display.RhinoViewport Viewport { get; }
     public bool IsActive { get; internal set; }
     public string DescriptiveTitle => Viewport?.Name ?? Name;
+    /// <summary>The model length shown by the page length, from the detail's scale.</summary>
+    public bool TryGetModelLength(double pageLength, out double modelLength)
+    {
+      var ratio = DetailGeometry?.PageToModelRatio ?? 0;
+      modelLength = ratio > 0 ? pageLength / ratio : 0;
+      return ratio > 0;
+    }
     public bool CommitViewportChanges() { return Viewport != null; }
   }
 }

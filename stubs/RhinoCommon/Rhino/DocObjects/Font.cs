@@ -4,6 +4,7 @@ using System.Linq;
 
 namespace Rhino.DocObjects
 {
+  [Serializable]
   public class Font
   {
     public enum FontWeight { Unset = 0, Thin = 1, Ultralight = 2, Light = 3, Normal = 4, Medium = 5, Semibold = 6, Bold = 7, Ultrabold = 8, Heavy = 9 }

@@ -25,6 +25,82 @@ namespace Rhino.DocObjects
     public void RemoveAllHatchLines() { m_lines.Clear(); }
     public int SetHatchLines(IEnumerable<HatchLine> hatchLines) { m_lines = hatchLines?.ToList() ?? new List<HatchLine>(); return m_lines.Count; }
 
+    public bool AlwaysModelDistances { get; set; }
+    public UnitSystem PatternUnitSystem { get; set; } = UnitSystem.None;
+
+    /// <summary>Pattern lines clipped to the rectangle (0,0)-(width,height), turned by the angle.</summary>
+    public Line[] CreatePreviewGeometry(int width, int height, double angle)
+    {
+      if (FillType != HatchPatternFillType.Lines || width <= 0 || height <= 0) return new Line[0];
+      var loop = new List<Point2d> { new Point2d(0, 0), new Point2d(width, 0), new Point2d(width, height), new Point2d(0, height) };
+      var lines = new List<Line>();
+      double scale = Math.Max(width, height) / 8.0;
+      foreach (var hl in m_lines) lines.AddRange(FillLines(hl, new[] { loop }, scale, angle, Plane.WorldXY));
+      return lines.ToArray();
+    }
+
+    /// <summary>The family's lines (scaled, turned) inside the loops (even-odd rule), in the plane; dashes are cut out.</summary>
+    internal static IEnumerable<Line> FillLines(HatchLine hl, IList<List<Point2d>> loops, double scale, double rotation, Plane plane)
+    {
+      double a = hl.AngleRadians + rotation;
+      var dir = new Vector2d(Math.Cos(a), Math.Sin(a));
+      var nrm = new Vector2d(-dir.Y, dir.X);
+      var off = hl.Offset;
+      double spacing = Math.Abs(off.Y) * scale;
+      if (spacing <= 0) yield break;
+      var bp = new Point2d(hl.BasePoint.X * scale, hl.BasePoint.Y * scale);
+      double bn = bp.X * nrm.X + bp.Y * nrm.Y;
+      double nMin = double.MaxValue, nMax = double.MinValue;
+      foreach (var loop in loops) foreach (var p in loop) { double n = p.X * nrm.X + p.Y * nrm.Y; nMin = Math.Min(nMin, n); nMax = Math.Max(nMax, n); }
+      if (nMin > nMax) yield break;
+      int k0 = (int)Math.Ceiling((nMin - bn) / spacing), k1 = (int)Math.Floor((nMax - bn) / spacing);
+      if (k1 - k0 > 10000) k1 = k0 + 10000;
+      var dashes = hl.Dashes.Select(d => d * scale).ToArray();
+      double period = dashes.Sum(Math.Abs);
+      for (int k = k0; k <= k1; k++)
+      {
+        double n = bn + k * spacing;
+        double shift = k * off.X * scale;
+        var ts = new List<double>();
+        foreach (var loop in loops)
+          for (int i = 0; i < loop.Count; i++)
+          {
+            var p = loop[i]; var q = loop[(i + 1) % loop.Count];
+            double np = p.X * nrm.X + p.Y * nrm.Y - n, nq = q.X * nrm.X + q.Y * nrm.Y - n;
+            if ((np > 0) == (nq > 0)) continue;
+            double f = np / (np - nq);
+            double x = p.X + (q.X - p.X) * f, y = p.Y + (q.Y - p.Y) * f;
+            ts.Add(x * dir.X + y * dir.Y);
+          }
+        ts.Sort();
+        for (int i = 0; i + 1 < ts.Count; i += 2)
+        {
+          double t0 = ts[i], t1 = ts[i + 1];
+          if (period <= 0) { yield return Segment(plane, dir, nrm, n, t0, t1); continue; }
+          double origin = bp.X * dir.X + bp.Y * dir.Y + shift;
+          double start = origin + Math.Floor((t0 - origin) / period) * period;
+          for (double s = start; s < t1; s += period)
+          {
+            double pos = s;
+            foreach (var d in dashes)
+            {
+              double len = Math.Abs(d);
+              if (d >= 0)
+              {
+                double a0 = Math.Max(pos, t0), a1 = Math.Min(pos + len, t1);
+                if (a1 > a0 || (len == 0 && pos >= t0 && pos <= t1)) yield return Segment(plane, dir, nrm, n, a0, Math.Max(a0, a1));
+              }
+              pos += len;
+            }
+          }
+        }
+      }
+    }
+    static Line Segment(Plane plane, Vector2d dir, Vector2d nrm, double n, double t0, double t1)
+    {
+      return new Line(plane.PointAt(dir.X * t0 + nrm.X * n, dir.Y * t0 + nrm.Y * n), plane.PointAt(dir.X * t1 + nrm.X * n, dir.Y * t1 + nrm.Y * n));
+    }
+
     public HatchPattern Duplicate()
     {
       var h = (HatchPattern)MemberwiseClone();

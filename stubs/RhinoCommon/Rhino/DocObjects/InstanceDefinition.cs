@@ -6,13 +6,12 @@ using System.Linq;
 namespace Rhino.DocObjects
 {
   [Serializable]
-  public class InstanceDefinition : ModelComponent
+  public class InstanceDefinition : Geometry.InstanceDefinitionGeometry
   {
     internal List<RhinoObject> m_objects = new List<RhinoObject>();
 
     internal InstanceDefinition() { }
 
-    public override ModelComponentType ComponentType => ModelComponentType.InstanceDefinition;
     public string Description { get; internal set; }
     public string Url { get; internal set; }
     public string UrlDescription { get; internal set; }

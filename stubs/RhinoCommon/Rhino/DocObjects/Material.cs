@@ -34,6 +34,27 @@ namespace Rhino.DocObjects
     /// <summary>The render material this material stands for in its document, or null.</summary>
     public Render.RenderMaterial RenderMaterial => Document == null || RenderMaterialInstanceId == Guid.Empty ? null : Render.RenderContent.FromId(Document, RenderMaterialInstanceId) as Render.RenderMaterial;
 
+    readonly System.Collections.Generic.Dictionary<TextureType, Texture> m_textures = new System.Collections.Generic.Dictionary<TextureType, Texture>();
+    Texture GetTex(TextureType t) { m_textures.TryGetValue(t, out var x); return x?.Duplicate(); }
+    bool SetTex(TextureType t, Texture texture) { if (texture == null) return m_textures.Remove(t); var c = texture.Duplicate(); c.TextureType = t; m_textures[t] = c; return true; }
+    bool SetTex(TextureType t, string filename) { return SetTex(t, new Texture { FileName = filename }); }
+    public Texture GetTexture(TextureType which) { return GetTex(which); }
+    public bool SetTexture(Texture texture, TextureType which) { return SetTex(which, texture); }
+    public Texture[] GetTextures() { return System.Linq.Enumerable.ToArray(System.Linq.Enumerable.Select(m_textures.Values, x => x.Duplicate())); }
+    public Texture GetBitmapTexture() { return GetTex(TextureType.Bitmap); }
+    public Texture GetBitmapTexture(bool enabledOnly) { var t = GetTex(TextureType.Bitmap); return t != null && (!enabledOnly || t.Enabled) ? t : null; }
+    public bool SetBitmapTexture(Texture texture) { return SetTex(TextureType.Bitmap, texture); }
+    public bool SetBitmapTexture(string filename) { return SetTex(TextureType.Bitmap, filename); }
+    public Texture GetBumpTexture() { return GetTex(TextureType.Bump); }
+    public bool SetBumpTexture(Texture texture) { return SetTex(TextureType.Bump, texture); }
+    public bool SetBumpTexture(string filename) { return SetTex(TextureType.Bump, filename); }
+    public Texture GetEnvironmentTexture() { return GetTex(TextureType.Emap); }
+    public bool SetEnvironmentTexture(Texture texture) { return SetTex(TextureType.Emap, texture); }
+    public bool SetEnvironmentTexture(string filename) { return SetTex(TextureType.Emap, filename); }
+    public Texture GetTransparencyTexture() { return GetTex(TextureType.Transparency); }
+    public bool SetTransparencyTexture(Texture texture) { return SetTex(TextureType.Transparency, texture); }
+    public bool SetTransparencyTexture(string filename) { return SetTex(TextureType.Transparency, filename); }
+
     public void Default()
     {
       DiffuseColor = Color.FromArgb(255, 128, 128, 128);
@@ -53,6 +74,8 @@ namespace Rhino.DocObjects
       RefractionGlossiness = other.RefractionGlossiness; FresnelReflections = other.FresnelReflections; DisableLighting = other.DisableLighting;
       AlphaTransparency = other.AlphaTransparency; RenderPlugInId = other.RenderPlugInId; RenderMaterialInstanceId = other.RenderMaterialInstanceId;
       Name = other.Name;
+      m_textures.Clear();
+      foreach (var kv in other.m_textures) m_textures[kv.Key] = kv.Value.Duplicate();
     }
     public Material Duplicate() { var m = new Material(); m.CopyFrom(this); m.CopyUserStringsFrom(this); return m; }
     internal override string CrcContent()

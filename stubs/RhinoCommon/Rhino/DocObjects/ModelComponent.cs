@@ -39,6 +39,7 @@ namespace Rhino.DocObjects
       if (strings != null) foreach (string k in strings.AllKeys) SetUserString(k, strings[k]);
       return true;
     }
+    public bool SetUserStrings(System.Collections.Specialized.NameValueCollection strings) { return SetUserStrings(strings, true); }
     public bool DeleteUserString(string key) { return m_user_strings != null && m_user_strings.Remove(key); }
     public void DeleteAllUserStrings() { m_user_strings?.Clear(); }
     internal void CopyUserStringsFrom(ModelComponent other)

@@ -13,7 +13,7 @@ namespace Rhino.DocObjects
 
     public ObjectAttributes() { Visible = true; ObjectColor = Color.Black; PlotWeight = 0; WireDensity = 1; }
 
-    public Guid ObjectId { get; internal set; }
+    public Guid ObjectId { get; set; }
     public string Name { get; set; }
     public int LayerIndex { get; set; }
     public Color ObjectColor { get; set; }
@@ -105,6 +105,7 @@ namespace Rhino.DocObjects
     public bool SetCustomMeshingParameters(Geometry.MeshingParameters mp) { CustomMeshingParameters = mp; return true; }
     public void DisableCustomMeshingParameters() { CustomMeshingParameters = null; }
 
+    public bool SetUserStrings(NameValueCollection strings) { return SetUserStrings(strings, true); }
     public bool SetUserStrings(NameValueCollection strings, bool append)
     {
       if (!append) m_user_strings.Clear();

@@ -24,6 +24,8 @@ namespace Rhino.DocObjects
     public ActiveSpace SpaceFilter { get; set; } = ActiveSpace.None;
     /// <summary>Only objects shown in this viewport: those without a viewport of their own, or of this one.</summary>
     public Display.RhinoViewport ViewportFilter { get; set; }
+    public bool SubObjectSelected { get; set; }
+    public int MaterialIndexFilter { get; set; } = -1;
 
     internal bool Accepts(RhinoObject obj)
     {
@@ -39,6 +41,7 @@ namespace Rhino.DocObjects
       if (LayerIndexFilter >= 0 && obj.Attributes.LayerIndex != LayerIndexFilter) return false;
       if (ClassTypeFilter != null && !ClassTypeFilter.IsInstanceOfType(obj)) return false;
       if (SpaceFilter != ActiveSpace.None && obj.Attributes.Space != SpaceFilter) return false;
+      if (MaterialIndexFilter >= 0 && obj.Attributes.MaterialIndex != MaterialIndexFilter) return false;
       if (ViewportFilter != null && obj.Attributes.ViewportId != Guid.Empty && obj.Attributes.ViewportId != ViewportFilter.Id) return false;
       return true;
     }

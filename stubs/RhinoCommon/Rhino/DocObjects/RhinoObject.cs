@@ -28,6 +28,7 @@ namespace Rhino.DocObjects
       else if (geometry is Mesh) obj = new MeshObject();
       else if (geometry is InstanceReferenceGeometry) obj = new InstanceObject();
       else if (geometry is SubD) obj = new SubDObject();
+      else if (geometry is Extrusion) obj = new ExtrusionObject();
       else if (geometry is ClippingPlaneSurface) obj = new ClippingPlaneObject();
       else obj = CreateMore(geometry) ?? new RhinoObject();
       obj.m_geometry = geometry;

@@ -14,11 +14,13 @@ namespace Rhino.Geometry
     /// <summary>Plane coordinates: the centre is the plane origin.</summary>
     public Point2d DefPoint1 { get; set; }
     public Point2d DefPoint2 { get; set; }
-    public Point2d DimlinePoint { get; set; }
+    internal Point2d DimlinePoint2d { get; set; }
+    /// <summary>The point the dimension arc passes through, in world coordinates.</summary>
+    public Point3d DimlinePoint => Plane.PointAt(DimlinePoint2d.X, DimlinePoint2d.Y);
     public Point3d CenterPoint => Plane.Origin;
     public Point2d ArrowPoint1 => new Point2d(Radius * Math.Cos(A1), Radius * Math.Sin(A1));
     public Point2d ArrowPoint2 => new Point2d(Radius * Math.Cos(A2), Radius * Math.Sin(A2));
-    public double Radius => Math.Sqrt(DimlinePoint.X * DimlinePoint.X + DimlinePoint.Y * DimlinePoint.Y);
+    public double Radius => Math.Sqrt(DimlinePoint2d.X * DimlinePoint2d.X + DimlinePoint2d.Y * DimlinePoint2d.Y);
     double A1 => Math.Atan2(DefPoint1.Y, DefPoint1.X);
     double A2 => Math.Atan2(DefPoint2.Y, DefPoint2.X);
     public double AngleRadians { get { double a = A2 - A1; while (a <= 0) a += 2 * Math.PI; return a; } }
@@ -49,7 +51,7 @@ namespace Rhino.Geometry
       p.ClosestParameter(defpoint1, out double x1, out double y1);
       p.ClosestParameter(defpoint2, out double x2, out double y2);
       p.ClosestParameter(dimlinepoint, out double xd, out double yd);
-      var dim = new AngularDimension { Plane = p, DefPoint1 = new Point2d(x1, y1), DefPoint2 = new Point2d(x2, y2), DimlinePoint = new Point2d(xd, yd) };
+      var dim = new AngularDimension { Plane = p, DefPoint1 = new Point2d(x1, y1), DefPoint2 = new Point2d(x2, y2), DimlinePoint2d = new Point2d(xd, yd) };
       if (dimStyle != null) dim.DimensionStyleId = dimStyle.Id;
       return dim;
     }
@@ -68,7 +70,7 @@ namespace Rhino.Geometry
       defpt2 = p.PointAt(DefPoint2.X, DefPoint2.Y);
       arrowpt1 = p.PointAt(Radius * Math.Cos(A1), Radius * Math.Sin(A1));
       arrowpt2 = p.PointAt(Radius * Math.Cos(A2), Radius * Math.Sin(A2));
-      dimline = p.PointAt(DimlinePoint.X, DimlinePoint.Y);
+      dimline = DimlinePoint;
       textpt = UseDefaultTextPoint ? Arc.MidPoint : p.PointAt(TextPosition.X, TextPosition.Y);
       return true;
     }

@@ -76,6 +76,22 @@ namespace Rhino.Geometry
     public void SetRichText(string rtfText, DimensionStyle dimstyle) { RichText = rtfText; if (dimstyle != null && DimensionStyleId == Guid.Empty) DimensionStyleId = dimstyle.Id; }
     public double FormatWidth { get; set; }
     public double TextRotationRadians { get; set; }
+
+    /// <summary>The scale annotations are drawn at: the style's dimension scale (model space).</summary>
+    public static double GetDimensionScale(RhinoDoc doc, DimensionStyle dimstyle, Display.RhinoViewport vport)
+    {
+      if (dimstyle == null) return 1.0;
+      double s = dimstyle.DimensionScale;
+      return s > 0 ? s : 1.0;
+    }
+    /// <summary>The transform from the text's own frame (text height 1 at the origin) to its place: plane, rotation and scale.</summary>
+    public Transform GetTextTransform(double textscale, DimensionStyle dimstyle)
+    {
+      var scale = Geometry.Transform.Scale(Point3d.Origin, textscale <= 0 ? 1.0 : textscale);
+      var rotate = Geometry.Transform.Rotation(TextRotationRadians, Vector3d.ZAxis, Point3d.Origin);
+      return Geometry.Transform.PlaneToPlane(Plane.WorldXY, Plane) * rotate * scale;
+    }
+    public Transform GetTextTransform(DocObjects.ViewportInfo viewport, double textscale, DimensionStyle dimstyle) { return GetTextTransform(textscale, dimstyle); }
     public double TextRotationDegrees { get { return RhinoMath.ToDegrees(TextRotationRadians); } set { TextRotationRadians = RhinoMath.ToRadians(value); } }
 
     /// <summary>Rich text with the plain text in one paragraph per line.</summary>

@@ -52,6 +52,19 @@ namespace Rhino.Geometry
     }
     public Brep ToBrep() { return Brep.CreateFromBox(this); }
     /// <summary>Moves the base plane's origin to the point; the box stays where it is.</summary>
+    public bool Contains(Point3d point) { return Contains(point, false); }
+    public bool Contains(Point3d point, bool strict)
+    {
+      m_plane.ClosestParameter(point, out double s, out double t);
+      double w = (point - m_plane.Origin) * m_plane.ZAxis;
+      Func<Interval, double, bool> inside = (iv, v) => strict ? v > iv.Min && v < iv.Max : v >= iv.Min - RhinoMath.SqrtEpsilon && v <= iv.Max + RhinoMath.SqrtEpsilon;
+      return inside(m_dx, s) && inside(m_dy, t) && inside(m_dz, w);
+    }
+    public void Inflate(double amount) { Inflate(amount, amount, amount); }
+    public void Inflate(double xAmount, double yAmount, double zAmount)
+    {
+      m_dx = new Interval(m_dx.Min - xAmount, m_dx.Max + xAmount); m_dy = new Interval(m_dy.Min - yAmount, m_dy.Max + yAmount); m_dz = new Interval(m_dz.Min - zAmount, m_dz.Max + zAmount);
+    }
     public void RepositionBasePlane(Point3d origin)
     {
       m_plane.ClosestParameter(origin, out double s, out double t);

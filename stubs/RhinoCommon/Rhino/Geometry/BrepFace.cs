@@ -42,6 +42,26 @@ namespace Rhino.Geometry
     public override bool TryGetPlane(out Plane plane, double tolerance) { var p = FacePlane; plane = p; return p.IsValid && Loop.All(q => Math.Abs(p.DistanceTo(q)) <= Math.Max(tolerance, RhinoMath.SqrtEpsilon)); }
     internal override IEnumerable<Point3d> DefiningPoints() { return Loop; }
     internal override void ApplyTransform(Transform xform) { m_brep.Transform(xform); }
+    /// <summary>Inside, outside or on the boundary of the face's polygon at (u, v).</summary>
+    public PointFaceRelation IsPointOnFace(double u, double v)
+    {
+      var p = FacePlane;
+      var poly = Loop.Select(q => { p.ClosestParameter(q, out double s, out double t); return new Point2d(s, t); }).ToList();
+      double tol = RhinoMath.SqrtEpsilon;
+      for (int i = 0; i < poly.Count; i++)
+      {
+        var a = poly[i]; var b = poly[(i + 1) % poly.Count];
+        var l = new Line(new Point3d(a.X, a.Y, 0), new Point3d(b.X, b.Y, 0));
+        if (l.DistanceTo(new Point3d(u, v, 0), true) <= tol) return PointFaceRelation.Boundary;
+      }
+      bool inside = false;
+      for (int i = 0, j = poly.Count - 1; i < poly.Count; j = i++)
+        if ((poly[i].Y > v) != (poly[j].Y > v) && u < (poly[j].X - poly[i].X) * (v - poly[i].Y) / (poly[j].Y - poly[i].Y) + poly[i].X) inside = !inside;
+      return inside ? PointFaceRelation.Interior : PointFaceRelation.Exterior;
+    }
+    /// <summary>The face's surface already spans just its polygon.</summary>
+    public bool ShrinkSurfaceToEdge() { return true; }
+    public bool IsSurface => true;
     public Surface UnderlyingSurface() { var p = FacePlane; return new PlaneSurface(p, Domain(0), Domain(1)); }
     public Brep DuplicateFace(bool duplicateMeshes) { return new Brep(new[] { (IEnumerable<Point3d>)Loop.ToList() }); }
     public override Brep ToBrep() { return DuplicateFace(false); }

@@ -15,6 +15,7 @@ namespace Rhino.Geometry
     public override DocObjects.ObjectType ObjectType => DocObjects.ObjectType.ClipPlane;
     public new Plane Plane { get { return base.Plane; } set { ApplyTransform(Geometry.Transform.PlaneToPlane(base.Plane, value)); } }
     public double PlaneDepth { get; set; }
+    public DocObjects.SectionLabelStyle LabelStyle { get; set; } = DocObjects.SectionLabelStyle.None;
     public Guid DimensionStyleId { get; set; }
     public Interval GetExtents(int direction) { return Domain(direction); }
     public bool PlaneDepthEnabled { get; set; }

@@ -288,6 +288,32 @@ namespace Rhino.Geometry
       if (spanIndex < 0 || spanIndex >= n) return Interval.Unset;
       return new Interval(d.ParameterAt((double)spanIndex / n), d.ParameterAt((double)(spanIndex + 1) / n));
     }
+    /// <summary>The pieces: poly curve segments, polyline segments, or a copy of the curve.</summary>
+    public Curve[] DuplicateSegments()
+    {
+      if (this is PolyCurve pc) return Enumerable.Range(0, pc.SegmentCount).Select(i => (Curve)pc.SegmentCurve(i).Duplicate()).ToArray();
+      if (TryGetPolyline(out Polyline pl) && pl.Count > 2) return pl.GetSegments().Select(l => (Curve)new LineCurve(l)).ToArray();
+      return new[] { (Curve)Duplicate() };
+    }
+    /// <summary>True when the curve is planar and its sampled points fit an ellipse (centre, axes from their spread).</summary>
+    public bool IsEllipse() { return IsEllipse(RhinoMath.ZeroTolerance); }
+    public bool IsEllipse(double tolerance)
+    {
+      if (!IsClosed || !TryGetPlane(out Plane plane, Math.Max(tolerance, RhinoMath.ZeroTolerance))) return false;
+      var pts = Sample(Samples); pts.RemoveAt(pts.Count - 1);
+      var c = new Point3d(pts.Average(p => p.X), pts.Average(p => p.Y), pts.Average(p => p.Z));
+      plane.Origin = c;
+      double sxx = 0, syy = 0, sxy = 0;
+      var uv = pts.Select(p => { plane.ClosestParameter(p, out double u, out double v); return (u, v); }).ToList();
+      foreach (var (u, v) in uv) { sxx += u * u; syy += v * v; sxy += u * v; }
+      double ang = 0.5 * Math.Atan2(2 * sxy, sxx - syy);
+      double ca = Math.Cos(ang), sa = Math.Sin(ang);
+      var rot = uv.Select(q => (q.u * ca + q.v * sa, -q.u * sa + q.v * ca)).ToList();
+      double a = rot.Max(q => Math.Abs(q.Item1)), b = rot.Max(q => Math.Abs(q.Item2));
+      if (a <= 0 || b <= 0) return false;
+      double tol = Math.Max(tolerance, 1e-6) * 10 / Math.Min(a, b);
+      return rot.All(q => Math.Abs(q.Item1 * q.Item1 / (a * a) + q.Item2 * q.Item2 / (b * b) - 1) <= Math.Max(tol, 1e-3));
+    }
     /// <summary>Simplification is not modelled: null, the answer for a curve that cannot be simplified.</summary>
     public Curve Simplify(CurveSimplifyOptions options, double distanceTolerance, double angleToleranceRadians) { return null; }
     public virtual NurbsCurve ToNurbsCurve() { return NurbsCurve.CreateFromPoints(Sample(64), 1); }

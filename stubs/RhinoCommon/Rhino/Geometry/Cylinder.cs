@@ -39,6 +39,14 @@ namespace Rhino.Geometry
       return new Line(p0, p1);
     }
     public Brep ToBrep(bool capBottom, bool capTop) { return null; }
+    /// <summary>The side as a line turned about the axis.</summary>
+    public RevSurface ToRevSurface()
+    {
+      var p = m_circle.Plane;
+      var bottom = p.Origin + p.XAxis * m_circle.Radius + p.ZAxis * m_h0;
+      var top = p.Origin + p.XAxis * m_circle.Radius + p.ZAxis * m_h1;
+      return RevSurface.Create(new Line(bottom, top), new Line(p.Origin, p.Origin + p.ZAxis), 0, 2 * Math.PI);
+    }
     public bool Transform(Transform xform)
     {
       var c = m_circle;

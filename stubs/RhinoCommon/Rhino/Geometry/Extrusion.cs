@@ -59,6 +59,37 @@ namespace Rhino.Geometry
       return true;
     }
 
+    List<Curve> m_inner = new List<Curve>();
+    /// <summary>A hole profile (closed, in the profile plane) of a capped extrusion.</summary>
+    public bool AddInnerProfile(Curve innerProfileCurve)
+    {
+      if (innerProfileCurve == null || !innerProfileCurve.IsClosed || m_profile2d == null || !m_profile2d.IsClosed) return false;
+      m_inner.Add((Curve)innerProfileCurve.Duplicate());
+      return true;
+    }
+    public int ProfileCountWithHoles => ProfileCount + m_inner.Count;
+    /// <summary>The profile plane at the normalized path position s.</summary>
+    public Plane GetPathPlane(double s) { var p = m_frame; p.Origin = m_frame.Origin + m_frame.ZAxis * (m_length * s); return p; }
+    /// <summary>No mitering: the end planes are square to the path.</summary>
+    public Vector3d MiterPlaneNormalAtStart => Vector3d.Zero;
+    public Vector3d MiterPlaneNormalAtEnd => Vector3d.Zero;
+    /// <summary>The profiles at both ends and the path-direction lines at the profile's kinks (or four seams when smooth).</summary>
+    public Curve[] GetWireframe()
+    {
+      if (m_profile2d == null) return new Curve[0];
+      var curves = new List<Curve>();
+      foreach (var prof in new[] { m_profile2d }.Concat(m_inner))
+      {
+        var c0 = (Curve)prof.Duplicate(); c0.Transform(GetProfileTransformation(0)); curves.Add(c0);
+        var c1 = (Curve)prof.Duplicate(); c1.Transform(GetProfileTransformation(1)); curves.Add(c1);
+        IEnumerable<Point3d> seams;
+        if (prof.TryGetPolyline(out Polyline pl)) seams = pl.IsClosed ? pl.Take(pl.Count - 1) : pl;
+        else { var d = prof.Domain; seams = Enumerable.Range(0, 4).Select(i => prof.PointAt(d.ParameterAt(i / 4.0))); }
+        var t0 = GetProfileTransformation(0); var t1 = GetProfileTransformation(1);
+        foreach (var p in seams) curves.Add(new LineCurve(t0 * p, t1 * p));
+      }
+      return curves.ToArray();
+    }
     /// <summary>Extrudes a planar curve along its plane normal by the height.</summary>
     public static Extrusion Create(Curve planarCurve, double height, bool cap)
     {
@@ -117,14 +148,14 @@ namespace Rhino.Geometry
       m_frame = frame;
       m_length = (end - frame.Origin) * frame.ZAxis;
     }
-    internal override GeometryBase DuplicateShallowCopy() { var e = (Extrusion)base.DuplicateShallowCopy(); e.m_profile2d = (Curve)m_profile2d?.Duplicate(); return e; }
+    internal override GeometryBase DuplicateShallowCopy() { var e = (Extrusion)base.DuplicateShallowCopy(); e.m_profile2d = (Curve)m_profile2d?.Duplicate(); e.m_inner = m_inner.Select(c => (Curve)c.Duplicate()).ToList(); return e; }
 
     /// <summary>Side faces for polyline profiles, plus caps when capped; other profiles have no polygon form.</summary>
     public override Brep ToBrep() { return ToBrep(false); }
     public Brep ToBrep(bool splitKinkyFaces)
     {
       var profile = Profile3d(0, 0);
-      if (profile == null || !profile.TryGetPolyline(out Polyline pl)) return null;
+      if (profile == null || m_inner.Count > 0 || !profile.TryGetPolyline(out Polyline pl)) return null;
       var path = m_frame.ZAxis * m_length;
       var faces = new List<IEnumerable<Point3d>>();
       for (int i = 0; i + 1 < pl.Count; i++) faces.Add(new[] { pl[i], pl[i + 1], pl[i + 1] + path, pl[i] + path });

@@ -54,6 +54,31 @@ namespace Rhino.Geometry
       }
       return result.ToArray();
     }
+    /// <summary>The boundary curves, the pattern lines inside them and, for solid fills with polygon boundaries, the filled face.</summary>
+    public void CreateDisplayGeometry(DocObjects.HatchPattern pattern, double patternScale, out Curve[] bounds, out Line[] lines, out Brep solidBrep)
+    {
+      bounds = m_outer.Concat(m_inner).Select(c => (Curve)c.Duplicate()).ToArray();
+      lines = new Line[0];
+      solidBrep = null;
+      if (pattern == null) return;
+      var plane = Plane;
+      var loops = m_outer.Concat(m_inner).Select(c =>
+      {
+        var pts = new List<Point2d>();
+        var d = c.Domain;
+        int n = c.TryGetPolyline(out Polyline pl) ? pl.Count - 1 : 128;
+        for (int i = 0; i < n; i++) { plane.ClosestParameter(pl != null ? pl[i] : c.PointAt(d.ParameterAt((double)i / n)), out double x, out double y); pts.Add(new Point2d(x, y)); }
+        return pts;
+      }).ToList();
+      if (pattern.FillType == DocObjects.HatchPatternFillType.Solid)
+      {
+        if (m_inner.Count == 0 && m_outer.Count == 1 && m_outer[0].TryGetPolyline(out Polyline outer)) solidBrep = new Brep(new[] { outer.Take(outer.Count - 1).ToList() });
+        return;
+      }
+      var result = new List<Line>();
+      foreach (var hl in pattern.HatchLines) result.AddRange(DocObjects.HatchPattern.FillLines(hl, loops, patternScale * PatternScale, PatternRotation, plane));
+      lines = result.ToArray();
+    }
     static bool Inside(Curve loop, Point3d point, Plane plane)
     {
       plane.ClosestParameter(point, out double px, out double py);

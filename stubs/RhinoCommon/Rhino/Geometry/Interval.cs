@@ -4,7 +4,7 @@ using System;
 namespace Rhino.Geometry
 {
   [Serializable]
-  public struct Interval : IEquatable<Interval>, IComparable<Interval>
+  public struct Interval : IEquatable<Interval>, IComparable<Interval>, Rhino.IEpsilonComparable<Interval>
   {
     double m_t0, m_t1;
     public Interval(double t0, double t1) { m_t0 = t0; m_t1 = t1; }

@@ -4,7 +4,7 @@ using System;
 namespace Rhino.Geometry
 {
   [Serializable]
-  public struct Line : IEquatable<Line>
+  public struct Line : IEquatable<Line>, Rhino.IEpsilonComparable<Line>
   {
     Point3d m_from, m_to;
     public Line(Point3d from, Point3d to) { m_from = from; m_to = to; }

@@ -282,6 +282,39 @@ namespace Rhino.Geometry
     }
     public static Mesh[] CreateFromBrep(Brep brep) { return CreateFromBrep(brep, null); }
     /// <summary>The control net of a subdivision object.</summary>
+    /// <summary>A latitude/longitude quad mesh of the sphere with triangles at the poles.</summary>
+    public static Mesh CreateFromSphere(Sphere sphere, int xCount, int yCount)
+    {
+      if (!sphere.IsValid || xCount < 3 || yCount < 2) return null;
+      var m = new Mesh();
+      m.m_vertices.Add(sphere.SouthPole);
+      for (int j = 1; j < yCount; j++)
+        for (int i = 0; i < xCount; i++)
+          m.m_vertices.Add(sphere.PointAt(2 * Math.PI * i / xCount, -0.5 * Math.PI + Math.PI * j / yCount));
+      m.m_vertices.Add(sphere.NorthPole);
+      int north = m.m_vertices.Count - 1;
+      for (int i = 0; i < xCount; i++) m.Faces.AddFace(0, 1 + (i + 1) % xCount, 1 + i);
+      for (int j = 0; j < yCount - 2; j++)
+        for (int i = 0; i < xCount; i++)
+        {
+          int a = 1 + j * xCount + i, b = 1 + j * xCount + (i + 1) % xCount;
+          m.Faces.AddFace(a, b, b + xCount, a + xCount);
+        }
+      int top = 1 + (yCount - 2) * xCount;
+      for (int i = 0; i < xCount; i++) m.Faces.AddFace(top + i, top + (i + 1) % xCount, north);
+      m.Normals.ComputeNormals();
+      return m;
+    }
+    /// <summary>A fan of triangles over a closed convex (or star-shaped about its first point) polyline.</summary>
+    public static Mesh CreateFromClosedPolyline(Polyline polyline)
+    {
+      if (polyline == null || !polyline.IsClosed || polyline.Count < 4) return null;
+      var m = new Mesh();
+      for (int i = 0; i < polyline.Count - 1; i++) m.m_vertices.Add(polyline[i]);
+      for (int i = 1; i + 1 < m.m_vertices.Count; i++) m.Faces.AddFace(0, i, i + 1);
+      m.Normals.ComputeNormals();
+      return m;
+    }
     /// <summary>The limit surface of a subdivision object is not evaluated: null.</summary>
     public static Mesh CreateFromSubD(SubD subd) { return null; }
     public static Mesh CreateFromSubD(SubD subd, int displayDensity) { return null; }

@@ -4,7 +4,7 @@ using System;
 namespace Rhino.Geometry
 {
   [Serializable]
-  public struct Plane : IEquatable<Plane>
+  public struct Plane : IEquatable<Plane>, Rhino.IEpsilonComparable<Plane>
   {
     Point3d m_origin;
     Vector3d m_x, m_y, m_z;

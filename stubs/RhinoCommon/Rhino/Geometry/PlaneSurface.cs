@@ -64,6 +64,15 @@ namespace Rhino.Geometry
       p.ClosestParameter(cy, out _, out double v1);
       m_plane = p; m_x = new Interval(u0, u1); m_y = new Interval(v0, v1);
     }
+    /// <summary>The bilinear NURBS patch over the rectangle, with the same parameter intervals.</summary>
+    public override NurbsSurface ToNurbsSurface()
+    {
+      var n = NurbsSurface.Create(3, false, 2, 2, 2, 2);
+      n.SetControlPoint(0, 0, m_plane.PointAt(m_x.T0, m_y.T0), 1); n.SetControlPoint(1, 0, m_plane.PointAt(m_x.T1, m_y.T0), 1);
+      n.SetControlPoint(0, 1, m_plane.PointAt(m_x.T0, m_y.T1), 1); n.SetControlPoint(1, 1, m_plane.PointAt(m_x.T1, m_y.T1), 1);
+      n.SetDomain(0, Domain(0)); n.SetDomain(1, Domain(1));
+      return n;
+    }
     public override Brep ToBrep()
     {
       return new Brep(new[] { new[] { m_plane.PointAt(m_x.T0, m_y.T0), m_plane.PointAt(m_x.T1, m_y.T0), m_plane.PointAt(m_x.T1, m_y.T1), m_plane.PointAt(m_x.T0, m_y.T1) } });

@@ -4,7 +4,7 @@ using System;
 namespace Rhino.Geometry
 {
   [Serializable]
-  public struct Point2d : IEquatable<Point2d>
+  public struct Point2d : IEquatable<Point2d>, Rhino.IEpsilonComparable<Point2d>
   {
     public double X, Y;
     public Point2d(double x, double y) { X = x; Y = y; }

@@ -5,7 +5,7 @@ using System.Globalization;
 namespace Rhino.Geometry
 {
   [Serializable]
-  public struct Point3d : IEquatable<Point3d>, IComparable<Point3d>
+  public struct Point3d : IEquatable<Point3d>, IComparable<Point3d>, Rhino.IEpsilonComparable<Point3d>
   {
     public double X, Y, Z;
     public Point3d(double x, double y, double z) { X = x; Y = y; Z = z; }

@@ -19,7 +19,8 @@ namespace Rhino.Geometry
     public static explicit operator Point3f(Point3d p) { return new Point3f((float)p.X, (float)p.Y, (float)p.Z); }
     public bool Equals(Point3f other) { return this == other; }
     public override bool Equals(object obj) { return obj is Point3f p && this == p; }
-    public override int GetHashCode() { return X.GetHashCode() ^ (Y.GetHashCode() * 397) ^ (Z.GetHashCode() * 7919); }
+    public bool EpsilonEquals(Point3f other, float epsilon) { return Math.Abs(X - other.X) <= epsilon && Math.Abs(Y - other.Y) <= epsilon && Math.Abs(Z - other.Z) <= epsilon; }
+        public override int GetHashCode() { return X.GetHashCode() ^ (Y.GetHashCode() * 397) ^ (Z.GetHashCode() * 7919); }
     public override string ToString() { return ((Point3d)this).ToString(); }
   }
 }

@@ -4,7 +4,7 @@ using System;
 namespace Rhino.Geometry
 {
   [Serializable]
-  public struct Point4d
+  public struct Point4d : Rhino.IEpsilonComparable<Point4d>
   {
     public double X, Y, Z, W;
     public Point4d(double x, double y, double z, double w) { X = x; Y = y; Z = z; W = w; }

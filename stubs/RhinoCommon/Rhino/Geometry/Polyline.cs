@@ -103,6 +103,38 @@ namespace Rhino.Geometry
       }
       return true;
     }
+    /// <summary>The parameter (segment index plus fraction) of the closest point.</summary>
+    public double ClosestParameter(Point3d testPoint)
+    {
+      double best = double.MaxValue, bestT = 0;
+      for (int i = 0; i + 1 < Count; i++)
+      {
+        var l = new Line(this[i], this[i + 1]);
+        double t = Math.Max(0, Math.Min(1, l.ClosestParameter(testPoint)));
+        double d = l.PointAt(t).DistanceTo(testPoint);
+        if (d < best) { best = d; bestT = i + t; }
+      }
+      return bestT;
+    }
+    public Point3d ClosestPoint(Point3d testPoint) { return PointAt(ClosestParameter(testPoint)); }
+    /// <summary>Splits at vertices where the direction turns by more than the angle.</summary>
+    public Polyline[] BreakAtAngles(double angle)
+    {
+      var result = new List<Polyline>();
+      if (Count < 2) return result.ToArray();
+      var current = new Polyline { this[0] };
+      for (int i = 1; i < Count; i++)
+      {
+        current.Add(this[i]);
+        if (i + 1 < Count)
+        {
+          var a = this[i] - this[i - 1]; var b = this[i + 1] - this[i];
+          if (a.Length > 0 && b.Length > 0 && Vector3d.VectorAngle(a, b) > angle) { result.Add(current); current = new Polyline { this[i] }; }
+        }
+      }
+      result.Add(current);
+      return result.ToArray();
+    }
     public PolylineCurve ToPolylineCurve() { return new PolylineCurve(this); }
     public NurbsCurve ToNurbsCurve() { return NurbsCurve.CreateFromPolyline(this); }
     public Polyline Duplicate() { return new Polyline(this); }

@@ -4,7 +4,7 @@ using System;
 namespace Rhino.Geometry
 {
   [Serializable]
-  public struct Rectangle3d : IEquatable<Rectangle3d>
+  public struct Rectangle3d : IEquatable<Rectangle3d>, Rhino.IEpsilonComparable<Rectangle3d>
   {
     Plane m_plane;
     Interval m_x, m_y;

@@ -68,5 +68,6 @@ namespace Rhino.Geometry
     }
     public bool Translate(Vector3d delta) { m_plane.Origin = m_plane.Origin + delta; return true; }
     public Brep ToBrep() { return null; }
+    public NurbsSurface ToNurbsSurface() { return NurbsSurface.CreateFromSphere(this); }
   }
 }

@@ -32,6 +32,7 @@ namespace Rhino.Geometry
     /// <summary>Nothing is cached: the control net is all there is.</summary>
     public void UpdateSurfaceMeshCache(bool lazyUpdate) { }
     public void ClearEvaluationCache() { }
+    public bool SurfaceMeshCacheExists(bool textureCoordinatesExist, bool curvatureExists, bool colorsExist) { return false; }
     public bool IsSolid => m_net != null && m_net.IsClosed;
     public Collections.SubDVertexList Vertices => new Collections.SubDVertexList(this);
     public int FaceCount => m_net?.Faces.Count ?? 0;

@@ -118,5 +118,7 @@ namespace Rhino.Geometry
     public Surface DuplicateSurface() { return (Surface)Duplicate(); }
     /// <summary>Only planar rectangles have a boundary representation here.</summary>
     public virtual Brep ToBrep() { return null; }
+    /// <summary>The NURBS form; null for surfaces that have none here.</summary>
+    public virtual NurbsSurface ToNurbsSurface() { return null; }
   }
 }

@@ -13,6 +13,7 @@ namespace Rhino.Geometry
     public string SecondaryText { get; set; }
     public int FontHeight { get; set; }
     public string FontFace { get; set; }
+    public DocObjects.Font Font { get { return new DocObjects.Font(FontFace); } set { if (value != null) FontFace = value.FamilyName; } }
     public bool AlwaysOnTop { get; set; }
     public bool Transparent { get; set; }
     public bool Bold { get; set; }

@@ -252,6 +252,19 @@ namespace Rhino.Geometry
       return t;
     }
     /// <summary>The 16 values, row after row (rowDominant) or column after column.</summary>
+    /// <summary>Rigid when the linear part is orthonormal (determinant +1), reversing when -1.</summary>
+    public TransformRigidType RigidType
+    {
+      get
+      {
+        if (Math.Abs(M30) > RhinoMath.SqrtEpsilon || Math.Abs(M31) > RhinoMath.SqrtEpsilon || Math.Abs(M32) > RhinoMath.SqrtEpsilon || Math.Abs(M33 - 1) > RhinoMath.SqrtEpsilon) return TransformRigidType.NotRigid;
+        var x = new Vector3d(M00, M10, M20); var y = new Vector3d(M01, M11, M21); var z = new Vector3d(M02, M12, M22);
+        double tol = 1e-9;
+        if (Math.Abs(x.Length - 1) > tol || Math.Abs(y.Length - 1) > tol || Math.Abs(z.Length - 1) > tol) return TransformRigidType.NotRigid;
+        if (Math.Abs(x * y) > tol || Math.Abs(y * z) > tol || Math.Abs(z * x) > tol) return TransformRigidType.NotRigid;
+        return Vector3d.CrossProduct(x, y) * z > 0 ? TransformRigidType.Rigid : TransformRigidType.RigidReversing;
+      }
+    }
     public double[] ToDoubleArray(bool rowDominant)
     {
       var a = new double[16];

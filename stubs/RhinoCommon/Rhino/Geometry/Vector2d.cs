@@ -19,7 +19,8 @@ namespace Rhino.Geometry
     public static bool operator !=(Vector2d a, Vector2d b) { return !(a == b); }
     public bool Equals(Vector2d other) { return this == other; }
     public override bool Equals(object obj) { return obj is Vector2d v && this == v; }
-    public override int GetHashCode() { return X.GetHashCode() ^ (Y.GetHashCode() * 397); }
+    public bool EpsilonEquals(Vector2d other, double epsilon) { return RhinoMath.EpsilonEquals(X, other.X, epsilon) && RhinoMath.EpsilonEquals(Y, other.Y, epsilon); }
+        public override int GetHashCode() { return X.GetHashCode() ^ (Y.GetHashCode() * 397); }
     public override string ToString() { return string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0},{1}", X, Y); }
   }
 }

@@ -5,7 +5,7 @@ using System.Globalization;
 namespace Rhino.Geometry
 {
   [Serializable]
-  public struct Vector3d : IEquatable<Vector3d>, IComparable<Vector3d>
+  public struct Vector3d : IEquatable<Vector3d>, IComparable<Vector3d>, Rhino.IEpsilonComparable<Vector3d>
   {
     public double X, Y, Z;
     public Vector3d(double x, double y, double z) { X = x; Y = y; Z = z; }

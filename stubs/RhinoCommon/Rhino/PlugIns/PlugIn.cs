@@ -71,6 +71,19 @@ namespace Rhino.PlugIns
     }
     protected virtual void OnShutdown() { }
 
+    /// <summary>The installed plug-ins (id and name): here, the ones the host has loaded.</summary>
+    public static Dictionary<Guid, string> GetInstalledPlugIns()
+    {
+      var d = new Dictionary<Guid, string>();
+      foreach (var p in s_loaded) d[p.Id] = p.Name;
+      return d;
+    }
+    public static int InstalledPlugInCount => s_loaded.Count;
+    public static PlugInInfo GetPlugInInfo(Guid pluginId)
+    {
+      var p = Find(pluginId);
+      return p == null ? null : new PlugInInfo(p);
+    }
     public static PlugIn Find(Guid pluginId)
     {
       return s_loaded.Find(p => p.Id == pluginId);

@@ -34,7 +34,9 @@ namespace Rhino.Render
     public Fields.FieldDictionary Fields { get; }
 
     public RhinoDoc DocumentOwner { get; internal set; }
-    public RhinoDoc DocumentAssoc => DocumentOwner ?? Parent?.DocumentAssoc;
+    RhinoDoc m_assoc;
+    /// <summary>The document the content belongs to: its owner, the one it was tied to, or its parent's.</summary>
+    public RhinoDoc DocumentAssoc { get { return DocumentOwner ?? m_assoc ?? Parent?.DocumentAssoc; } set { m_assoc = value; } }
     public RhinoDoc Document => DocumentAssoc;
     public bool IsReference { get; internal set; }
     public bool IsHiddenByAutoDelete { get; internal set; }

@@ -99,6 +99,16 @@ namespace Rhino.Render
     /// <summary>The direction the sunlight travels, in world coordinates.</summary>
     public Geometry.Vector3d Vector
     {
+      set
+      {
+        var toSun = -value;
+        if (!toSun.Unitize()) return;
+        double north = North * Math.PI / 180;
+        double heading = Math.Atan2(toSun.Y, toSun.X);
+        m_altitude = Math.Asin(Math.Max(-1, Math.Min(1, toSun.Z))) * 180 / Math.PI;
+        m_azimuth = (((north - heading) * 180 / Math.PI) % 360 + 360) % 360;
+        ManualControlOn = true;
+      }
       get
       {
         double alt = Altitude * Math.PI / 180, az = Azimuth * Math.PI / 180, north = North * Math.PI / 180;

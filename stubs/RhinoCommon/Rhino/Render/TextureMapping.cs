@@ -51,10 +51,22 @@ namespace Rhino.Render
       double r = sphere.Radius;
       return Primitive(TextureMappingType.SphereMapping, sphere.EquatorialPlane, new Interval(-r, r), new Interval(-r, r), new Interval(-r, r), false);
     }
+    public static TextureMapping CreateOcsMapping(Plane plane) { var t = Primitive(TextureMappingType.OcsMapping, plane, new Interval(0, 1), new Interval(0, 1), new Interval(0, 1), false); t.m_offset = plane.Origin; return t; }
     public static TextureMapping CreateCustomMeshMapping(Mesh mesh)
     {
       if (mesh == null) return null;
       return new TextureMapping(TextureMappingType.MeshMappingPrimitive) { m_mesh = (Mesh)mesh.Duplicate() };
+    }
+    Transform m_primitive = Transform.Unset;
+    /// <summary>The primitive's placement; from the offset, size and rotation unless set.</summary>
+    public Transform PrimitiveTransform
+    {
+      get
+      {
+        if (m_primitive.IsValid) return m_primitive;
+        return Transform.TextureMapping(new Vector3d(m_offset.X, m_offset.Y, m_offset.Z), m_size, new Vector3d(RhinoMath.ToRadians(m_rotation.X), RhinoMath.ToRadians(m_rotation.Y), RhinoMath.ToRadians(m_rotation.Z)));
+      }
+      set { m_primitive = value; }
     }
     public bool TryGetMappingMesh(out Mesh mesh) { mesh = (Mesh)m_mesh?.Duplicate(); return mesh != null; }
 

@@ -45,6 +45,29 @@ namespace Rhino.Runtime
     public static void DebugString(string format, params object[] args) { System.Diagnostics.Debug.WriteLine(string.Format(format, args)); }
     public static void LogDebugEvent(string message) { System.Diagnostics.Debug.WriteLine(message); }
     public static bool RunningOnServer => false;
+    public static bool RunningInNetCore => false;
+    /// <summary>The stand-in host is a program of its own, not hosted in another process.</summary>
+    public static bool RunningOnRhinoCore => false;
+    /// <summary>The folder packages are installed to for the current user or for all users.</summary>
+    public static string AutoInstallPlugInFolder(bool currentUser)
+    {
+      var root = Environment.GetFolderPath(currentUser ? Environment.SpecialFolder.ApplicationData : Environment.SpecialFolder.CommonApplicationData);
+      return System.IO.Path.Combine(root, "Host", "packages", RhinoApp.ExeVersion + ".0");
+    }
+    public static System.Reflection.Assembly LoadAssemblyFromName(string name) { return System.Reflection.Assembly.Load(name); }
+    public static void ClearFpuExceptionStatus() { }
+    /// <summary>OLE busy alerts do not occur here.</summary>
+    public static void DisplayOleAlerts(bool display) { }
+    public static System.Reflection.Assembly LoadAssemblyFromStream(System.IO.Stream stream)
+    {
+      using (var ms = new System.IO.MemoryStream()) { stream.CopyTo(ms); return System.Reflection.Assembly.Load(ms.ToArray()); }
+    }
+    /// <summary>Calls the method; an exception it throws is reported, not passed on.</summary>
+    public static void SafeInvoke(Delegate method, params object[] args)
+    {
+      try { method?.DynamicInvoke(args); }
+      catch (System.Reflection.TargetInvocationException ex) { ExceptionReport(ex.InnerException ?? ex); }
+    }
     public static string DeviceName => Environment.MachineName;
     /// <summary>This computer's id: the same on every run.</summary>
     public static Guid DeviceId

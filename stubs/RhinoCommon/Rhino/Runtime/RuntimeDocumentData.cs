@@ -18,6 +18,7 @@ namespace Rhino.Runtime
       return value;
     }
     public T GetValue<T>(Func<RhinoDoc, T> newValue) where T : class { return GetValue(typeof(T), d => newValue(d)) as T; }
+    public T GetValue<T>(object key, Func<RhinoDoc, T> newValue) where T : class { return GetValue(key, d => (object)newValue(d)) as T; }
     public void SetValue(object key, object value) { m_values[key] = value; }
     public bool Remove(object key) { return m_values.Remove(key); }
   }

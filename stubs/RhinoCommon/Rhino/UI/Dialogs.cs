@@ -19,8 +19,12 @@ namespace Rhino.UI
     public static ShowMessageResult ShowMessage(object parent, string message, string title, ShowMessageButton buttons, ShowMessageIcon icon,
       ShowMessageDefaultButton defaultButton = ShowMessageDefaultButton.Button1, ShowMessageOptions options = ShowMessageOptions.None, ShowMessageMode mode = ShowMessageMode.ApplicationModal)
     {
-      var eto_buttons = buttons == ShowMessageButton.OKCancel ? Eto.Forms.MessageBoxButtons.OKCancel : Eto.Forms.MessageBoxButtons.OK;
-      var type = icon == ShowMessageIcon.Error ? Eto.Forms.MessageBoxType.Error : Eto.Forms.MessageBoxType.Information;
+      var eto_buttons = buttons == ShowMessageButton.OKCancel ? Eto.Forms.MessageBoxButtons.OKCancel
+        : buttons == ShowMessageButton.YesNo ? Eto.Forms.MessageBoxButtons.YesNo
+        : buttons == ShowMessageButton.YesNoCancel ? Eto.Forms.MessageBoxButtons.YesNoCancel : Eto.Forms.MessageBoxButtons.OK;
+      var type = icon == ShowMessageIcon.Error ? Eto.Forms.MessageBoxType.Error
+        : icon == ShowMessageIcon.Question ? Eto.Forms.MessageBoxType.Question
+        : icon == ShowMessageIcon.Warning ? Eto.Forms.MessageBoxType.Warning : Eto.Forms.MessageBoxType.Information;
       var result = parent is Eto.Forms.Control control
         ? Eto.Forms.MessageBox.Show(control, message, title, eto_buttons, type, Eto.Forms.MessageBoxDefaultButton.OK)
         : Eto.Forms.MessageBox.Show(message, title, eto_buttons, type, Eto.Forms.MessageBoxDefaultButton.OK);
@@ -28,8 +32,44 @@ namespace Rhino.UI
       {
         case Eto.Forms.DialogResult.Ok: return ShowMessageResult.OK;
         case Eto.Forms.DialogResult.Cancel: return ShowMessageResult.Cancel;
+        case Eto.Forms.DialogResult.Yes: return ShowMessageResult.Yes;
+        case Eto.Forms.DialogResult.No: return ShowMessageResult.No;
       }
       return ShowMessageResult.None;
     }
+
+    /// <summary>A list to pick one item from; the picked item, or null when cancelled.</summary>
+    public static object ShowListBox(string title, string message, System.Collections.IList items, object selectedItem)
+    {
+      var list = new Eto.Forms.ListBox();
+      foreach (var item in items) list.Items.Add(new Eto.Forms.ListItem { Text = item?.ToString(), Tag = item });
+      int index = selectedItem == null ? -1 : items.IndexOf(selectedItem);
+      list.SelectedIndex = index;
+      var dialog = new Eto.Forms.Dialog<object> { Title = title };
+      var ok = new Eto.Forms.Button { Text = "OK" };
+      var cancel = new Eto.Forms.Button { Text = "Cancel" };
+      ok.Click += (s, e) => dialog.Close((list.SelectedValue as Eto.Forms.ListItem)?.Tag);
+      cancel.Click += (s, e) => dialog.Close(null);
+      dialog.DefaultButton = ok; dialog.AbortButton = cancel;
+      dialog.Content = new Eto.Forms.TableLayout { Spacing = new Eto.Drawing.Size(4, 4), Rows = { new Eto.Forms.Label { Text = message }, new Eto.Forms.TableRow(list) { ScaleHeight = true }, new Eto.Forms.TableLayout(new Eto.Forms.TableRow(null, ok, cancel)) } };
+      return dialog.ShowModal();
+    }
+    public static object ShowListBox(string title, string message, System.Collections.IList items) { return ShowListBox(title, message, items, null); }
+    /// <summary>A window showing the (read-only) text.</summary>
+    public static void ShowTextDialog(string message, string title)
+    {
+      var dialog = new Eto.Forms.Dialog { Title = title };
+      var close = new Eto.Forms.Button { Text = "Close" };
+      close.Click += (s, e) => dialog.Close();
+      dialog.AbortButton = close;
+      dialog.Content = new Eto.Forms.TableLayout { Rows = { new Eto.Forms.TableRow(new Eto.Forms.TextArea { Text = message, ReadOnly = true }) { ScaleHeight = true }, new Eto.Forms.TableLayout(new Eto.Forms.TableRow(null, close)) } };
+      dialog.ShowModal();
+    }
+    /// <summary>A Windows Forms message box.</summary>
+    public static System.Windows.Forms.DialogResult ShowMessageBox(string message, string title, System.Windows.Forms.MessageBoxButtons buttons, System.Windows.Forms.MessageBoxIcon icon)
+    {
+      return System.Windows.Forms.MessageBox.Show(message, title, buttons, icon);
+    }
+    public static System.Windows.Forms.DialogResult ShowMessageBox(string message, string title) { return ShowMessageBox(message, title, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.None); }
   }
 }

@@ -3,6 +3,8 @@ namespace Rhino.UI
 {
   public static class EtoExtensions
   {
+    public static System.Drawing.Color ToSystemDrawing(this Eto.Drawing.Color color) { return System.Drawing.Color.FromArgb(color.Ab, color.Rb, color.Gb, color.Bb); }
+    public static Eto.Drawing.Color ToEto(this System.Drawing.Color color) { return Eto.Drawing.Color.FromArgb(color.R, color.G, color.B, color.A); }
     public static Eto.Drawing.Font ToEto(this System.Drawing.Font font)
     {
       var style = (font.Bold ? Eto.Drawing.FontStyle.Bold : Eto.Drawing.FontStyle.None) | (font.Italic ? Eto.Drawing.FontStyle.Italic : Eto.Drawing.FontStyle.None);

@@ -54,7 +54,10 @@ namespace Rhino.UI
       if (!r.Instances.TryGetValue(sn, out var panel))
       {
         var ctor = r.Type.GetConstructor(new[] { typeof(uint) });
-        panel = ctor != null ? ctor.Invoke(new object[] { documentSerialNumber }) : Activator.CreateInstance(r.Type, true);
+        var docCtor = r.Type.GetConstructor(new[] { typeof(RhinoDoc) });
+        panel = ctor != null ? ctor.Invoke(new object[] { documentSerialNumber })
+          : docCtor != null ? docCtor.Invoke(new object[] { RhinoDoc.FromRuntimeSerialNumber(documentSerialNumber) })
+          : Activator.CreateInstance(r.Type, true);
         r.Instances[sn] = panel;
       }
       return panel;

@@ -5,5 +5,9 @@ namespace Rhino.UI
   {
     OK = 0,
     OKCancel = 1,
+    AbortRetryIgnore = 2,
+    YesNoCancel = 3,
+    YesNo = 4,
+    RetryCancel = 5,
   }
 }

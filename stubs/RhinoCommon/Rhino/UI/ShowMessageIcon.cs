@@ -5,6 +5,9 @@ namespace Rhino.UI
   {
     None = 0,
     Error = 16,
+    Question = 32,
+    Warning = 48,
+    Exclamation = 48,
     Information = 64,
   }
 }

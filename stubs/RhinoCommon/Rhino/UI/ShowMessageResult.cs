@@ -6,5 +6,10 @@ namespace Rhino.UI
     None = 0,
     OK = 1,
     Cancel = 2,
+    Abort = 3,
+    Retry = 4,
+    Ignore = 5,
+    Yes = 6,
+    No = 7,
   }
 }

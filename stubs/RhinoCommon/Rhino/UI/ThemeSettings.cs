@@ -46,14 +46,25 @@ namespace Rhino.UI
       public TabColors Tab { get; } = new TabColors();
       public TextColors Text { get; } = new TextColors();
     }
+    public sealed class ListColors
+    {
+      public StateColors Enabled { get; } = new StateColors(C(unchecked((int)0xFFFFFFFF)), C(unchecked((int)0xFFD9D9D9)), C(unchecked((int)0xFF000000)));
+      public StateColors Selected { get; } = new StateColors(C(unchecked((int)0xFF0078D7)), C(unchecked((int)0xFF0078D7)), C(unchecked((int)0xFFFFFFFF)));
+    }
     public sealed class ContentColors
     {
       public Color Background { get; } = C(unchecked((int)0xFFFFFFFF));
+      public Color Highlight { get; } = C(unchecked((int)0xFF0078D7));
+      public ButtonColors Button { get; } = new ButtonColors();
+      public ListColors List { get; } = new ListColors();
       public Color Divider { get; } = C(unchecked((int)0xFFD9D9D9));
       public TabColors Tab { get; } = new TabColors();
       public TextColors Text { get; } = new TextColors();
     }
 
+    /// <summary>Raised when the theme changes (it never does in this host).</summary>
+    public static event System.EventHandler ThemeChanged;
+    internal static void OnThemeChanged() { ThemeChanged?.Invoke(null, System.EventArgs.Empty); }
     public static FrameColors Frame { get; } = new FrameColors();
     public static ContentColors Content { get; } = new ContentColors();
   }

@@ -7,6 +7,8 @@ namespace RMA.Rhino
 
     public void Print(string message) { global::Rhino.RhinoApp.Write(message); }
     public int SdkServiceRelease() { return 0; }
+    /// <summary>The main window: the stand-in host has none, so it has no handle.</summary>
+    public MRhinoMainWindow MainWnd() { return MRhinoMainWindow.Instance; }
     public MRhinoDoc ActiveDoc() { return new MRhinoDoc(global::Rhino.RhinoDoc.ActiveDoc); }
   }
 }

@@ -9,5 +9,10 @@ namespace RMA.Rhino
 
     /// <summary>Redraws the document's views; nothing is drawn here.</summary>
     public void Regen() { }
+    public double AbsoluteTolerance() { return Document.ModelAbsoluteTolerance; }
+    public double AngleToleranceRadians() { return Document.ModelAngleToleranceRadians; }
+    public double AngleToleranceDegrees() { return Document.ModelAngleToleranceDegrees; }
+    /// <summary>Asks for a redraw later; nothing is drawn here.</summary>
+    public void DeferredRedraw() { }
   }
 }

@@ -2,10 +2,7 @@ Imports System.Drawing
 Imports System.Windows.Forms
 
 Imports Grasshopper.Kernel
-Imports Grasshopper.Plugin.EH_InstanceServer
 
-Imports RMA.OpenNURBS
-Imports RMA.Rhino
 Imports System.Drawing.Drawing2D
 
 Namespace Grasshopper.GUI.Canvas.Interaction
@@ -14,8 +11,8 @@ Namespace Grasshopper.GUI.Canvas.Interaction
 ''' dashed crossing box. On mouse up, Shift adds to the selection, Control removes from it, and no
 ''' modifier replaces it.
 ''' </summary>
-Public Class EH_WindowSelectInteraction
-  Inherits EH_AbstractInteraction
+Public Class GH_WindowSelectInteraction
+  Inherits GH_AbstractInteraction
 
 #Region "Nested types"
   Protected Enum SelectionType
@@ -26,14 +23,14 @@ Public Class EH_WindowSelectInteraction
 #End Region
 
 #Region "Members"
-  Protected m_bCrossingBox As EH_PickBox = EH_PickBox.Window
+  Protected m_bCrossingBox As GH_PickBox = GH_PickBox.Window
   Protected m_SelType As SelectionType = SelectionType.Replace
   Protected m_NewCursor As Boolean = False
   Protected m_SelBox As Rectangle
 #End Region
 
 #Region "Contructor"
-  Public Sub New(ByVal iParent As EH_Canvas, ByVal mEvent As EH_CanvasMouseEvent)
+  Public Sub New(ByVal iParent As GH_Canvas, ByVal mEvent As GH_CanvasMouseEvent)
     MyBase.New(iParent, mEvent, True)
   End Sub
 #End Region
@@ -59,11 +56,11 @@ Public Class EH_WindowSelectInteraction
       m_NewCursor = True
       Select Case m_SelType
         Case SelectionType.Replace
-          CursorServer.AttachCursor(m_Owner, "EH_SelNew")
+          Instances.CursorServer.AttachCursor(m_Owner, "EH_SelNew")
         Case SelectionType.AddTo
-          CursorServer.AttachCursor(m_Owner, "EH_SelAdd")
+          Instances.CursorServer.AttachCursor(m_Owner, "EH_SelAdd")
         Case SelectionType.RemoveFrom
-          CursorServer.AttachCursor(m_Owner, "EH_SelRemove")
+          Instances.CursorServer.AttachCursor(m_Owner, "EH_SelRemove")
       End Select
     End If
 
@@ -75,9 +72,9 @@ Public Class EH_WindowSelectInteraction
     ToPoint = TempPoint
   End Function
 
-  Public Overrides Function RespondToMouseMove(ByVal sender As EH_Canvas, ByVal e As EH_CanvasMouseEvent) As EH_ObjectResponse
+  Public Overrides Function RespondToMouseMove(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
     MyBase.RespondToMouseMove(sender, e)
-    If m_IsActive = False Then Return EH_ObjectResponse.Ignore
+    If m_IsActive = False Then Return GH_ObjectResponse.Ignore
 
     UpdateExtentsStyle()
 
@@ -89,9 +86,9 @@ Public Class EH_WindowSelectInteraction
     Dim selPen As New Pen(Color.Black, sender.Viewport.ZoomInverse)
     If e.CanvasX < m_CanvasMouseDown.X Then
       selPen.DashPattern = New Single() {2 * sender.Viewport.ZoomInverse, 2 * sender.Viewport.ZoomInverse}
-      m_bCrossingBox = EH_PickBox.Crossing
+      m_bCrossingBox = GH_PickBox.Crossing
     Else
-      m_bCrossingBox = EH_PickBox.Window
+      m_bCrossingBox = GH_PickBox.Window
     End If
     ' The whole canvas is redrawn on each move, then the box is painted on top in canvas
     ' coordinates once the projection is applied.
@@ -109,24 +106,26 @@ Public Class EH_WindowSelectInteraction
       g = Nothing
       sender.Regen_Finalize()
     End If
-    Return EH_ObjectResponse.Ignore
+    Return GH_ObjectResponse.Ignore
   End Function
-  Public Overrides Function RespondToMouseUp(ByVal sender As EH_Canvas, ByVal e As EH_CanvasMouseEvent) As EH_ObjectResponse
-    CursorServer.ResetCursor(sender)
+  Public Overrides Function RespondToMouseUp(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
+    Instances.CursorServer.ResetCursor(sender)
     ' A click that never passed the motion threshold releases without touching the selection.
-    If m_IsActive = False Then Return EH_ObjectResponse.Release
-    If DefinitionServer.IsActiveDefinition = False Then Return EH_ObjectResponse.Release
+    If m_IsActive = False Then Return GH_ObjectResponse.Release
+    If m_Owner.Document Is Nothing Then Return GH_ObjectResponse.Release
 
     If m_SelType = SelectionType.Replace Then
       'We need to de-select all objects first, then select the objects in the box.
-      DefinitionServer.ActiveDefinition.DeselectAll()
+      For Each obj As IGH_DocumentObject In m_Owner.Document.Objects
+        obj.Attributes.Selected = False
+      Next
     End If
 
-    Dim Attributes As IEH_Attributes
-    For Each current As IEH_DefinitionObject In DefinitionServer.ActiveDefinition.Objects
+    Dim Attributes As IGH_Attributes
+    For Each current As IGH_DocumentObject In m_Owner.Document.Objects
       Attributes = current.Attributes
       ' IsPickPoint receives the window or crossing mode chosen from the drag direction.
-      If Attributes.IsPickPoint(m_SelBox, m_bCrossingBox) Then
+      If Attributes.IsPickRegion(m_SelBox, m_bCrossingBox) Then
         Select Case m_SelType
           Case SelectionType.Replace, SelectionType.AddTo
             Attributes.Selected = True
@@ -136,29 +135,29 @@ Public Class EH_WindowSelectInteraction
       End If
     Next current
 
-    RhUtil.RhinoApp.ActiveDoc.Regen()
-    Return EH_ObjectResponse.Release
+    Instances.RedrawAll()
+    Return GH_ObjectResponse.Release
   End Function
-  Public Overrides Function RespondToKeyDown(ByVal sender As EH_Canvas, ByVal e As System.Windows.Forms.KeyEventArgs) As EH_ObjectResponse
+  Public Overrides Function RespondToKeyDown(ByVal sender As GH_Canvas, ByVal e As System.Windows.Forms.KeyEventArgs) As GH_ObjectResponse
     Select Case e.KeyCode
       Case Keys.Escape, Keys.Cancel
-        CursorServer.ResetCursor(sender)
-        Return EH_ObjectResponse.Release
+        Instances.CursorServer.ResetCursor(sender)
+        Return GH_ObjectResponse.Release
     End Select
 
     ' Any other key, including a modifier press, re-evaluates the selection type so the cursor
     ' follows Shift and Control without mouse movement.
     UpdateExtentsStyle()
-    Return EH_ObjectResponse.Ignore
+    Return GH_ObjectResponse.Ignore
   End Function
-  Public Overrides Function RespondToKeyUp(ByVal sender As EH_Canvas, ByVal e As System.Windows.Forms.KeyEventArgs) As EH_ObjectResponse
+  Public Overrides Function RespondToKeyUp(ByVal sender As GH_Canvas, ByVal e As System.Windows.Forms.KeyEventArgs) As GH_ObjectResponse
     Select Case e.KeyCode
       ' Releasing a modifier must also update the type, because RespondToKeyDown only sees
       ' presses.
       Case Keys.Shift, Keys.ShiftKey, Keys.Control, Keys.ControlKey
         UpdateExtentsStyle()
     End Select
-    Return EH_ObjectResponse.Ignore
+    Return GH_ObjectResponse.Ignore
   End Function
 #End Region
 

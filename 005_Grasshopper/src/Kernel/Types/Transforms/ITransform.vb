@@ -142,7 +142,7 @@ Namespace Grasshopper.Kernel.Types.Transforms
       Return Rhino.Geometry.Transform.Rotation(m_angle, m_axis, m_center)
     End Function
 
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements ITransform.ToString
       Dim comment As String = String.Empty
       ' Each axis is matched within 0.1 degrees, tested in X, Y, Z order. Any other axis gets no
       ' suffix.
@@ -238,7 +238,7 @@ Namespace Grasshopper.Kernel.Types.Transforms
       Return m_transform
     End Function
 
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements ITransform.ToString
       Return Name
     End Function
 
@@ -386,7 +386,7 @@ Namespace Grasshopper.Kernel.Types.Transforms
     ''' single axis, and otherwise non-uniform. Factors show at most one decimal. For example, (2,
     ''' 2, 1) gives "Scale2D XY(2)".
     ''' </summary>
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements ITransform.ToString
       If m_x = m_y AndAlso m_x = m_z Then
         Return String.Format("Scale ({0:0.#})", m_x)
       Else
@@ -475,7 +475,7 @@ Namespace Grasshopper.Kernel.Types.Transforms
       End Get
     End Property
 
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements ITransform.ToString
       Return "Identity"
     End Function
 

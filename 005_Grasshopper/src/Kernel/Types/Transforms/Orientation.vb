@@ -82,7 +82,7 @@ Namespace Grasshopper.Kernel.Types.Transforms
       ' transform.
       Return xtinv * xt
     End Function
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements ITransform.ToString
       Return Me.Name
     End Function
 #End Region

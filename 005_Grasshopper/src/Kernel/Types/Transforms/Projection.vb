@@ -51,7 +51,7 @@ Namespace Grasshopper.Kernel.Types.Transforms
     Public Function ToMatrix() As Rhino.Geometry.Transform Implements ITransform.ToMatrix
       Return Rhino.Geometry.Transform.PlanarProjection(m_plane)
     End Function
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements ITransform.ToString
       ' IsParallelTo returns 1 or -1 for parallel or opposite and 0 otherwise, so both normal
       ' directions count. A normal along Z names the XY plane, and so on; the tolerance is an
       ' angle in radians.

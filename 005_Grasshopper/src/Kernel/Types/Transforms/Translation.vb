@@ -49,7 +49,7 @@ Namespace Grasshopper.Kernel.Types.Transforms
     Public Function ToMatrix() As Rhino.Geometry.Transform Implements ITransform.ToMatrix
       Return Rhino.Geometry.Transform.Translation(m_translation)
     End Function
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements ITransform.ToString
       ' An exactly zero Z is left out. Example: (1.234, 5, 0) gives "Move (1.23,5.0)".
       If m_translation.Z = 0.0 Then
         Return String.Format("Move ({0:0.0#},{1:0.0#})", m_translation.X, m_translation.Y)

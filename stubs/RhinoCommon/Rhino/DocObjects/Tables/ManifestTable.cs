@@ -36,6 +36,23 @@ namespace Rhino.DocObjects.Tables
       ModelComponentType.RenderLight, ModelComponentType.ModelGeometry
     };
 
+    /// <summary>The component kind of the class (Layer, Linetype...); Unset for other classes.</summary>
+    public static ModelComponentType GetModelComponentTypeFromGenericType<T>() where T : ModelComponent
+    {
+      var t = typeof(T);
+      if (typeof(Layer).IsAssignableFrom(t)) return ModelComponentType.Layer;
+      if (typeof(Linetype).IsAssignableFrom(t)) return ModelComponentType.LinePattern;
+      if (typeof(HatchPattern).IsAssignableFrom(t)) return ModelComponentType.HatchPattern;
+      if (typeof(DimensionStyle).IsAssignableFrom(t)) return ModelComponentType.DimStyle;
+      if (typeof(Material).IsAssignableFrom(t)) return ModelComponentType.Material;
+      if (typeof(Geometry.InstanceDefinitionGeometry).IsAssignableFrom(t)) return ModelComponentType.InstanceDefinition;
+      if (typeof(SectionStyle).IsAssignableFrom(t)) return ModelComponentType.SectionStyle;
+      if (typeof(Group).IsAssignableFrom(t)) return ModelComponentType.Group;
+      if (typeof(Render.TextureMapping).IsAssignableFrom(t)) return ModelComponentType.TextureMapping;
+      if (typeof(LightObject).IsAssignableFrom(t)) return ModelComponentType.RenderLight;
+      if (typeof(RhinoObject).IsAssignableFrom(t)) return ModelComponentType.ModelGeometry;
+      return ModelComponentType.Unset;
+    }
     public ModelComponent FindId(Guid id)
     {
       foreach (var t in s_types) { var c = FindId(id, t); if (c != null) return c; }

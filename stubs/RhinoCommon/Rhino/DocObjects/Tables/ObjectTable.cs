@@ -162,6 +162,8 @@ namespace Rhino.DocObjects.Tables
     {
       return GetObjectList(new ObjectEnumeratorSettings { ClassTypeFilter = typeFilter });
     }
+    public IEnumerable<Guid> GetObjectIdList(ObjectEnumeratorSettings settings) { return GetObjectList(settings).Select(o => o.Id).ToList(); }
+    public IEnumerable<Guid> GetObjectIdList(ObjectType typeFilter) { return GetObjectList(typeFilter).Select(o => o.Id).ToList(); }
     public RhinoObject[] FindByFilter(ObjectEnumeratorSettings filter) { return GetObjectList(filter).ToArray(); }
     public RhinoObject[] FindByObjectType(ObjectType typeFilter) { return GetObjectList(typeFilter).ToArray(); }
     public RhinoObject[] FindByUserString(string key, string value, bool caseSensitive)

@@ -1,5 +1,6 @@
 // Stand-in for the host's intersection functions: lines with planes, lines and boxes.
 using System;
+using System.Linq;
 
 namespace Rhino.Geometry.Intersect
 {
@@ -17,6 +18,111 @@ namespace Rhino.Geometry.Intersect
       return true;
     }
 
+    /// <summary>Points where the (infinite) line meets the sphere.</summary>
+    public static LineSphereIntersection LineSphere(Line line, Sphere sphere, out Point3d intersectionPoint1, out Point3d intersectionPoint2)
+    {
+      intersectionPoint1 = intersectionPoint2 = Point3d.Unset;
+      var d = line.To - line.From; var f = line.From - sphere.Center;
+      double a = d * d, b = 2 * (f * d), c = f * f - sphere.Radius * sphere.Radius;
+      if (a <= 0) return LineSphereIntersection.None;
+      double disc = b * b - 4 * a * c;
+      double tol = RhinoMath.SqrtEpsilon * Math.Max(1.0, b * b);
+      if (disc < -tol) { intersectionPoint1 = intersectionPoint2 = line.PointAt(-b / (2 * a)); return LineSphereIntersection.None; }
+      if (Math.Abs(disc) <= tol) { intersectionPoint1 = intersectionPoint2 = line.PointAt(-b / (2 * a)); return LineSphereIntersection.Single; }
+      double s = Math.Sqrt(disc);
+      intersectionPoint1 = line.PointAt((-b - s) / (2 * a)); intersectionPoint2 = line.PointAt((-b + s) / (2 * a));
+      return LineSphereIntersection.Multiple;
+    }
+    /// <summary>The circle (or touching point) where two spheres meet.</summary>
+    public static SphereSphereIntersection SphereSphere(Sphere sphereA, Sphere sphereB, out Circle intersectionCircle)
+    {
+      intersectionCircle = Circle.Unset;
+      var v = sphereB.Center - sphereA.Center;
+      double d = v.Length, r1 = sphereA.Radius, r2 = sphereB.Radius;
+      if (d <= RhinoMath.ZeroTolerance) return Math.Abs(r1 - r2) <= RhinoMath.ZeroTolerance ? SphereSphereIntersection.Overlap : SphereSphereIntersection.None;
+      if (d > r1 + r2 + RhinoMath.ZeroTolerance || d < Math.Abs(r1 - r2) - RhinoMath.ZeroTolerance) return SphereSphereIntersection.None;
+      double x = (d * d - r2 * r2 + r1 * r1) / (2 * d);
+      double h2 = r1 * r1 - x * x;
+      v.Unitize();
+      var center = sphereA.Center + v * x;
+      if (h2 <= RhinoMath.ZeroTolerance) { intersectionCircle = new Circle(new Plane(center, v), 0); return SphereSphereIntersection.Point; }
+      intersectionCircle = new Circle(new Plane(center, v), Math.Sqrt(h2));
+      return SphereSphereIntersection.Circle;
+    }
+    /// <summary>Where the curve crosses the plane: sign changes of the sampled distance, refined by bisection.</summary>
+    public static CurveIntersections CurvePlane(Curve curve, Plane plane, double tolerance)
+    {
+      if (curve == null || !plane.IsValid) return null;
+      var d = curve.Domain;
+      const int n = 512;
+      var events = new System.Collections.Generic.List<IntersectionEvent>();
+      double prevT = d.T0, prevD = plane.DistanceTo(curve.PointAt(prevT));
+      for (int i = 1; i <= n; i++)
+      {
+        double t = d.ParameterAt((double)i / n), dist = plane.DistanceTo(curve.PointAt(t));
+        if (Math.Abs(prevD) <= tolerance && (events.Count == 0 || Math.Abs(events[events.Count - 1].ParameterA - prevT) > 1e-12))
+          Add(events, curve, prevT, plane);
+        else if (prevD * dist < 0)
+        {
+          double a = prevT, b = t, da = prevD;
+          for (int k = 0; k < 60; k++) { double m = 0.5 * (a + b), dm = plane.DistanceTo(curve.PointAt(m)); if (da * dm <= 0) b = m; else { a = m; da = dm; } }
+          Add(events, curve, 0.5 * (a + b), plane);
+        }
+        prevT = t; prevD = dist;
+      }
+      if (Math.Abs(prevD) <= tolerance && (events.Count == 0 || Math.Abs(events[events.Count - 1].ParameterA - prevT) > 1e-12)) Add(events, curve, prevT, plane);
+      return new CurveIntersections(events);
+    }
+    static void Add(System.Collections.Generic.List<IntersectionEvent> events, Curve curve, double t, Plane plane)
+    {
+      var p = curve.PointAt(t);
+      plane.ClosestParameter(p, out double u, out double v);
+      events.Add(new IntersectionEvent { PointA = p, PointA2 = p, PointB = plane.PointAt(u, v), PointB2 = plane.PointAt(u, v), ParameterA = t, ParameterB = u, OverlapA = new Interval(t, t), OverlapB = new Interval(u, v) });
+    }
+    /// <summary>Crossings of two curves found between their sampled polylines; overlaps are not detected.</summary>
+    public static CurveIntersections CurveCurve(Curve curveA, Curve curveB, double tolerance, double overlapTolerance)
+    {
+      if (curveA == null || curveB == null) return null;
+      const int n = 256;
+      var da = curveA.Domain; var db = curveB.Domain;
+      var pa = Enumerable.Range(0, n + 1).Select(i => curveA.PointAt(da.ParameterAt((double)i / n))).ToArray();
+      var pb = Enumerable.Range(0, n + 1).Select(i => curveB.PointAt(db.ParameterAt((double)i / n))).ToArray();
+      var events = new System.Collections.Generic.List<IntersectionEvent>();
+      for (int i = 0; i < n; i++)
+        for (int j = 0; j < n; j++)
+        {
+          var la = new Line(pa[i], pa[i + 1]); var lb = new Line(pb[j], pb[j + 1]);
+          if (!LineLine(la, lb, out double s, out double t, 0, true)) continue;
+          var qa = la.PointAt(s); var qb = lb.PointAt(t);
+          if (qa.DistanceTo(qb) > Math.Max(tolerance, RhinoMath.ZeroTolerance)) continue;
+          double ta = da.ParameterAt((i + s) / n), tb = db.ParameterAt((j + t) / n);
+          for (int k = 0; k < 8; k++)
+          {
+            if (curveB.ClosestPoint(curveA.PointAt(ta), out double nb)) tb = nb;
+            if (curveA.ClosestPoint(curveB.PointAt(tb), out double na)) ta = na;
+          }
+          qa = curveA.PointAt(ta);
+          if (events.Any(e => e.PointA.DistanceTo(qa) <= Math.Max(tolerance, RhinoMath.ZeroTolerance))) continue;
+          events.Add(new IntersectionEvent { PointA = curveA.PointAt(ta), PointA2 = curveA.PointAt(ta), PointB = curveB.PointAt(tb), PointB2 = curveB.PointAt(tb), ParameterA = ta, ParameterB = tb, OverlapA = new Interval(ta, ta), OverlapB = new Interval(tb, tb) });
+        }
+      return new CurveIntersections(events.OrderBy(e => e.ParameterA));
+    }
+    /// <summary>Angles on the circle where it meets the plane.</summary>
+    public static PlaneCircleIntersection PlaneCircle(Plane plane, Circle circle, out double firstCircleParameter, out double secondCircleParameter)
+    {
+      firstCircleParameter = secondCircleParameter = RhinoMath.UnsetValue;
+      var cp = circle.Plane;
+      double a = plane.ZAxis * cp.XAxis * circle.Radius, b = plane.ZAxis * cp.YAxis * circle.Radius, c = plane.DistanceTo(cp.Origin);
+      double r = Math.Sqrt(a * a + b * b);
+      if (r <= RhinoMath.ZeroTolerance) return Math.Abs(c) <= RhinoMath.ZeroTolerance ? PlaneCircleIntersection.Coincident : PlaneCircleIntersection.Parallel;
+      double k = -c / r;
+      if (Math.Abs(k) > 1 + RhinoMath.SqrtEpsilon) return PlaneCircleIntersection.None;
+      double phi = Math.Atan2(b, a), acos = Math.Acos(Math.Max(-1, Math.Min(1, k)));
+      double t1 = phi - acos, t2 = phi + acos;
+      Func<double, double> wrap = t => { t %= 2 * Math.PI; return t < 0 ? t + 2 * Math.PI : t; };
+      firstCircleParameter = wrap(t1); secondCircleParameter = wrap(t2);
+      return Math.Abs(Math.Abs(k) - 1) <= RhinoMath.SqrtEpsilon ? PlaneCircleIntersection.Tangent : PlaneCircleIntersection.Secant;
+    }
     /// <summary>Closest parameters of two lines; with a tolerance above zero they must come that close.</summary>
     public static bool LineLine(Line lineA, Line lineB, out double a, out double b, double tolerance, bool finiteSegments)
     {

@@ -24,6 +24,19 @@ namespace Rhino.Input.Custom
       ForceResult(GetResult.NoResult);
       return Commands.Result.Success;
     }
+    public event EventHandler<TaskCompleteEventArgs> TaskCompleted;
+    /// <summary>Waits for every task; each one finished is reported through TaskCompleted.</summary>
+    public Commands.Result WaitAll(System.Collections.Generic.IEnumerable<Task> tasks, RhinoDoc doc)
+    {
+      var rc = Commands.Result.Success;
+      foreach (var task in tasks)
+      {
+        var r = Wait(task, doc);
+        if (r != Commands.Result.Success) { rc = r; continue; }
+        TaskCompleted?.Invoke(this, new TaskCompleteEventArgs(task, doc));
+      }
+      return rc;
+    }
     public override void Dispose() { m_source.Dispose(); }
   }
 }

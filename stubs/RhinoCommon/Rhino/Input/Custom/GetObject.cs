@@ -43,6 +43,8 @@ namespace Rhino.Input.Custom
     public void SetCustomGeometryFilter(GetObjectGeometryFilter filter) { m_filter = filter; }
     public void ClearObjects() { m_picked.Clear(); }
     bool m_clear_on_entry = true, m_unselect_on_exit = true;
+    /// <summary>Objects picked while a command runs; the host unselects them when it ends.</summary>
+    internal static readonly List<RhinoObject> PostSelected = new List<RhinoObject>();
 
     public virtual bool CustomGeometryFilter(RhinoObject rhObject, GeometryBase geometry, ComponentIndex componentIndex)
     {
@@ -113,6 +115,7 @@ namespace Rhino.Input.Custom
             if (maximumNumber > 0 && m_picked.Count >= maximumNumber) break;
             m_picked.Add(new ObjRef(o));
             o.Select(true);
+            if (m_unselect_on_exit) PostSelected.Add(o);
           }
           return GetResult.Object;
         });

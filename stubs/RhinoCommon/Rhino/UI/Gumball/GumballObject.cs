@@ -24,6 +24,18 @@ namespace Rhino.UI.Gumball
       m_frame.ScaleGripDistance = new Vector3d(0.5 * d.X, 0.5 * d.Y, 0.5 * d.Z);
       return true;
     }
+    public bool SetFromLine(Line line)
+    {
+      if (!line.IsValid) return false;
+      var d = line.Direction;
+      var p = new Plane(line.From, d);
+      return SetFromBoundingBox(p, line.BoundingBox.IsValid ? new BoundingBox(new[] { Point3d.Origin, new Point3d(0, 0, d.Length) }) : BoundingBox.Unset);
+    }
+    public bool SetFromCircle(Circle circle)
+    {
+      if (!circle.IsValid) return false;
+      return SetFromBoundingBox(circle.Plane, new BoundingBox(-circle.Radius, -circle.Radius, 0, circle.Radius, circle.Radius, 0));
+    }
     public bool SetFromCurve(Curve curve)
     {
       if (curve == null) return false;

@@ -1,12 +1,24 @@
-// Stand-in for the host's two-column label/control grid.
+// Stand-in for the host's wrapping grid of equal-sized items.
+using System.Collections.ObjectModel;
 using Eto.Forms;
 
 namespace Rhino.UI.Controls
 {
-  public class ControlGridLayout : TableLayout
+  public class ControlGridLayout : Panel
   {
-    public ControlGridLayout() { Spacing = new Eto.Drawing.Size(4, 4); }
-    public void AddRow(string label, Control control) { Rows.Add(new TableRow(new Label { Text = label }, control)); }
-    public void AddRow(Control label, Control control) { Rows.Add(new TableRow(label, control)); }
+    readonly StackLayout m_stack = new StackLayout { Orientation = Orientation.Horizontal };
+    public ControlGridLayout()
+    {
+      Items = new ObservableCollection<Control>();
+      Items.CollectionChanged += (s, e) =>
+      {
+        m_stack.Items.Clear();
+        foreach (var c in Items) m_stack.Items.Add(c);
+      };
+      Content = m_stack;
+    }
+    public ObservableCollection<Control> Items { get; }
+    public Eto.Drawing.Size ItemSize { get; set; } = new Eto.Drawing.Size(32, 32);
+    public Eto.Drawing.Padding ItemPadding { get; set; } = 2;
   }
 }

@@ -7,7 +7,8 @@ namespace Rhino.UI.Controls
   public class NumericUpDownWithUnitParsing : NumericStepper
   {
     public NumericUpDownWithUnitParsing() : this(false) { }
-    public NumericUpDownWithUnitParsing(bool snapForSizingMode) { MinValue = double.MinValue; MaxValue = double.MaxValue; }
+    public NumericUpDownWithUnitParsing(bool snapForSizingMode = false, bool useKeyDown = false) { MinValue = double.MinValue; MaxValue = double.MaxValue; }
+    public bool ShowStepper { get; set; } = true;
     public NumericUpDownWithUnitParsingUpdateMode ValueUpdateMode { get; set; } = NumericUpDownWithUnitParsingUpdateMode.OnValid;
     public bool IsValid => !double.IsNaN(Value);
     public UnitSystem UnitSystem { get; set; } = UnitSystem.None;

@@ -18,6 +18,6 @@ namespace Rhino.UI.Controls
       Content = m_stack;
     }
     public ObservableCollection<Control> Items { get; }
-    public int ItemPadding { get; set; } = 2;
+    public Eto.Drawing.Padding ItemPadding { get; set; } = 2;
   }
 }

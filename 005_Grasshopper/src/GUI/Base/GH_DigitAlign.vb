@@ -1,0 +1,8 @@
+Namespace Grasshopper.GUI.Base
+  ''' <summary>How the digits of a digit scroller sit in its box.</summary>
+  Public Enum GH_DigitAlign
+    Left = 0
+    Right = 1
+    Justify = 2
+  End Enum
+End Namespace

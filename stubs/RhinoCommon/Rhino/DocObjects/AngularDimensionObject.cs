@@ -1,0 +1,8 @@
+// Stand-in for the host's angular dimension document object.
+namespace Rhino.DocObjects
+{
+  public class AngularDimensionObject : DimensionObject
+  {
+    internal AngularDimensionObject() { }
+  }
+}

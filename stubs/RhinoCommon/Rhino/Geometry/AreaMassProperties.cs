@@ -1,0 +1,93 @@
+// Stand-in for the host's area mass properties: area and area centroid of curves, meshes, breps and surfaces,
+// from their triangles (curves: a fan of triangles over points sampled along the closed planar curve).
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace Rhino.Geometry
+{
+  public sealed class AreaMassProperties : IDisposable
+  {
+    AreaMassProperties(double area, Point3d centroid) { Area = area; Centroid = centroid; }
+
+    public double Area { get; }
+    public double AreaError => 0.0;
+    public Point3d Centroid { get; }
+    public Vector3d CentroidError => Vector3d.Zero;
+    public void Dispose() { }
+
+    /// <summary>Area and centroid of triangles; the area is the sum of the triangles' areas.</summary>
+    static AreaMassProperties FromTriangles(IEnumerable<(Point3d a, Point3d b, Point3d c)> triangles)
+    {
+      double total = 0, x = 0, y = 0, z = 0;
+      foreach (var t in triangles)
+      {
+        double ar = 0.5 * Vector3d.CrossProduct(t.b - t.a, t.c - t.a).Length;
+        total += ar;
+        x += ar * (t.a.X + t.b.X + t.c.X) / 3; y += ar * (t.a.Y + t.b.Y + t.c.Y) / 3; z += ar * (t.a.Z + t.b.Z + t.c.Z) / 3;
+      }
+      if (total <= 0) return null;
+      return new AreaMassProperties(total, new Point3d(x / total, y / total, z / total));
+    }
+    static AreaMassProperties FromPolygons(IEnumerable<IList<Point3d>> polygons)
+    {
+      double total = 0, x = 0, y = 0, z = 0;
+      foreach (var pts in polygons)
+      {
+        var n = Brep.PolygonNormal(pts);
+        if (!n.Unitize()) continue;
+        for (int i = 1; i + 1 < pts.Count; i++)
+        {
+          Point3d a = pts[0], b = pts[i], c = pts[i + 1];
+          double ar = 0.5 * (Vector3d.CrossProduct(b - a, c - a) * n);
+          total += ar;
+          x += ar * (a.X + b.X + c.X) / 3; y += ar * (a.Y + b.Y + c.Y) / 3; z += ar * (a.Z + b.Z + c.Z) / 3;
+        }
+      }
+      if (total <= 0) return null;
+      return new AreaMassProperties(total, new Point3d(x / total, y / total, z / total));
+    }
+
+    public static AreaMassProperties Compute(Curve closedPlanarCurve) { return Compute(closedPlanarCurve, RhinoMath.ZeroTolerance); }
+    public static AreaMassProperties Compute(Curve closedPlanarCurve, double planarTolerance)
+    {
+      if (closedPlanarCurve == null || !closedPlanarCurve.IsClosed || !closedPlanarCurve.TryGetPlane(out _, Math.Max(planarTolerance, RhinoMath.ZeroTolerance))) return null;
+      IList<Point3d> pts;
+      if (closedPlanarCurve.TryGetPolyline(out Polyline pl)) pts = pl.Take(pl.Count - 1).ToList();
+      else { var s = closedPlanarCurve.Sample(1024); s.RemoveAt(s.Count - 1); pts = s; }
+      return FromPolygons(new[] { pts });
+    }
+    public static AreaMassProperties Compute(Mesh mesh)
+    {
+      if (mesh == null) return null;
+      var tris = new List<(Point3d, Point3d, Point3d)>();
+      foreach (var f in mesh.m_faces)
+      {
+        Point3d a = mesh.m_vertices[f.A], b = mesh.m_vertices[f.B], c = mesh.m_vertices[f.C];
+        tris.Add((a, b, c));
+        if (f.IsQuad) tris.Add((a, c, mesh.m_vertices[f.D]));
+      }
+      return FromTriangles(tris);
+    }
+    public static AreaMassProperties Compute(Brep brep) { return brep == null ? null : FromPolygons(brep.m_faces.Select(f => (IList<Point3d>)f)); }
+    public static AreaMassProperties Compute(Surface surface)
+    {
+      if (surface == null) return null;
+      var brep = surface.ToBrep();
+      if (brep != null) return Compute(brep);
+      return Compute(Mesh.CreateFromSurface(surface));
+    }
+    public static AreaMassProperties Compute(Hatch hatch)
+    {
+      if (hatch == null) return null;
+      var outer = hatch.Get3dCurves(true).Select(c => Compute(c)).Where(m => m != null).ToList();
+      var inner = hatch.Get3dCurves(false).Select(c => Compute(c)).Where(m => m != null).ToList();
+      double area = outer.Sum(m => m.Area) - inner.Sum(m => m.Area);
+      if (area <= 0) return null;
+      double x = outer.Sum(m => m.Area * m.Centroid.X) - inner.Sum(m => m.Area * m.Centroid.X);
+      double y = outer.Sum(m => m.Area * m.Centroid.Y) - inner.Sum(m => m.Area * m.Centroid.Y);
+      double z = outer.Sum(m => m.Area * m.Centroid.Z) - inner.Sum(m => m.Area * m.Centroid.Z);
+      return new AreaMassProperties(area, new Point3d(x / area, y / area, z / area));
+    }
+  }
+}

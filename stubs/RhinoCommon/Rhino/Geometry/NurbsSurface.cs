@@ -1,0 +1,140 @@
+// Stand-in for the host's NURBS surface: a grid of weighted control points with knot vectors, evaluated
+// by de Boor's algorithm in each direction.
+using System;
+using System.Collections.Generic;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public class NurbsSurface : Surface
+  {
+    internal int m_order_u, m_order_v;
+    internal Point4d[,] m_cv;        // weighted (x*w, y*w, z*w, w)
+    internal double[] m_knots_u, m_knots_v; // order + count - 2 knots each
+
+    NurbsSurface() { }
+    public static NurbsSurface Create(int dimension, bool isRational, int order0, int order1, int controlPointCount0, int controlPointCount1)
+    {
+      if (order0 < 2 || order1 < 2 || controlPointCount0 < order0 || controlPointCount1 < order1) return null;
+      var s = new NurbsSurface { m_order_u = order0, m_order_v = order1, m_cv = new Point4d[controlPointCount0, controlPointCount1] };
+      s.m_knots_u = UniformClamped(order0, controlPointCount0);
+      s.m_knots_v = UniformClamped(order1, controlPointCount1);
+      for (int i = 0; i < controlPointCount0; i++) for (int j = 0; j < controlPointCount1; j++) s.m_cv[i, j] = new Point4d(0, 0, 0, 1);
+      return s;
+    }
+    static double[] UniformClamped(int order, int count)
+    {
+      var k = new double[order + count - 2];
+      int spans = count - order + 1;
+      for (int i = 0; i < k.Length; i++) k[i] = Math.Max(0, Math.Min(spans, i - (order - 2)));
+      return k;
+    }
+
+    public int OrderU => m_order_u;
+    public int OrderV => m_order_v;
+    public int DegreeU => m_order_u - 1;
+    public int DegreeV => m_order_v - 1;
+    public Collections.NurbsSurfacePointList Points => new Collections.NurbsSurfacePointList(this);
+    public int PointCountU => m_cv.GetLength(0);
+    public int PointCountV => m_cv.GetLength(1);
+    public bool IsRational { get { foreach (var p in m_cv) if (p.W != 1.0) return true; return false; } }
+    public Point3d GetControlPoint(int u, int v) { var p = m_cv[u, v]; return new Point3d(p.X / p.W, p.Y / p.W, p.Z / p.W); }
+    public bool SetControlPoint(int u, int v, Point3d point, double weight) { m_cv[u, v] = new Point4d(point.X * weight, point.Y * weight, point.Z * weight, weight); return true; }
+    public double GetWeight(int u, int v) { return m_cv[u, v].W; }
+
+    public override Interval Domain(int direction)
+    {
+      var k = direction == 0 ? m_knots_u : m_knots_v;
+      int order = direction == 0 ? m_order_u : m_order_v;
+      return new Interval(k[order - 2], k[k.Length - order + 1]);
+    }
+    public override bool SetDomain(int direction, Interval domain)
+    {
+      if (!domain.IsIncreasing) return false;
+      var old = Domain(direction);
+      var k = direction == 0 ? m_knots_u : m_knots_v;
+      for (int i = 0; i < k.Length; i++) k[i] = domain.ParameterAt(old.NormalizedParameterAt(k[i]));
+      return true;
+    }
+
+    static Point4d DeBoor(IList<Point4d> cv, double[] knots, int order, double t)
+    {
+      int p = order - 1, n = cv.Count;
+      var U = new double[n + p + 1];
+      U[0] = knots[0];
+      Array.Copy(knots, 0, U, 1, knots.Length);
+      U[U.Length - 1] = knots[knots.Length - 1];
+      int k = p;
+      while (k < n - 1 && t >= U[k + 1]) k++;
+      var d = new Point4d[p + 1];
+      for (int j = 0; j <= p; j++) d[j] = cv[j + k - p];
+      for (int r = 1; r <= p; r++)
+        for (int j = p; j >= r; j--)
+        {
+          double den = U[j + 1 + k - r] - U[j + k - p];
+          double a = den == 0 ? 0 : (t - U[j + k - p]) / den;
+          d[j] = new Point4d((1 - a) * d[j - 1].X + a * d[j].X, (1 - a) * d[j - 1].Y + a * d[j].Y, (1 - a) * d[j - 1].Z + a * d[j].Z, (1 - a) * d[j - 1].W + a * d[j].W);
+        }
+      return d[p];
+    }
+    internal override Point3d Evaluate(double u, double v)
+    {
+      var du = Domain(0); var dv = Domain(1);
+      u = Math.Max(du.Min, Math.Min(du.Max, u)); v = Math.Max(dv.Min, Math.Min(dv.Max, v));
+      int nu = PointCountU, nv = PointCountV;
+      var column = new Point4d[nu];
+      var row = new Point4d[nv];
+      for (int i = 0; i < nu; i++)
+      {
+        for (int j = 0; j < nv; j++) row[j] = m_cv[i, j];
+        column[i] = DeBoor(row, m_knots_v, m_order_v, v);
+      }
+      var p = DeBoor(column, m_knots_u, m_order_u, u);
+      return new Point3d(p.X / p.W, p.Y / p.W, p.Z / p.W);
+    }
+    internal override void ApplyTransform(Transform xform)
+    {
+      for (int i = 0; i < PointCountU; i++)
+        for (int j = 0; j < PointCountV; j++)
+        {
+          var p = m_cv[i, j];
+          double w = p.W;
+          var q = xform * new Point3d(p.X / w, p.Y / w, p.Z / w);
+          m_cv[i, j] = new Point4d(q.X * w, q.Y * w, q.Z * w, w);
+        }
+    }
+    internal override IEnumerable<Point3d> DefiningPoints()
+    {
+      // the surface lies in the hull of its control points
+      for (int i = 0; i < PointCountU; i++) for (int j = 0; j < PointCountV; j++) yield return GetControlPoint(i, j);
+    }
+    internal override GeometryBase DuplicateShallowCopy()
+    {
+      var s = (NurbsSurface)base.DuplicateShallowCopy();
+      s.m_cv = (Point4d[,])m_cv.Clone(); s.m_knots_u = (double[])m_knots_u.Clone(); s.m_knots_v = (double[])m_knots_v.Clone();
+      return s;
+    }
+
+    /// <summary>The rational sphere: u is longitude (0 to 2 pi), v latitude (-pi/2 to pi/2).</summary>
+    public override NurbsSurface ToNurbsSurface() { return (NurbsSurface)Duplicate(); }
+
+    public static NurbsSurface CreateFromSphere(Sphere sphere)
+    {
+      if (!sphere.IsValid) return null;
+      var s = Create(3, true, 3, 3, 9, 5);
+      double h = Math.Sqrt(0.5), r = sphere.Radius;
+      double[] cu = { 1, 1, 0, -1, -1, -1, 0, 1, 1 }, su = { 0, 1, 1, 1, 0, -1, -1, -1, 0 }, wu = { 1, h, 1, h, 1, h, 1, h, 1 };
+      double[] cv = { 1, 1, 1, 1, 1 }, zv = { -1, -1, 0, 1, 1 }, rv = { 0, 1, 1, 1, 0 }, wv = { 1, h, 1, h, 1 };
+      var pl = sphere.EquatorialPlane;
+      for (int i = 0; i < 9; i++)
+        for (int j = 0; j < 5; j++)
+        {
+          var p = pl.PointAt(r * rv[j] * cu[i], r * rv[j] * su[i], r * zv[j]);
+          s.SetControlPoint(i, j, p, wu[i] * wv[j]);
+        }
+      s.m_knots_u = new[] { 0, 0, 0.5 * Math.PI, 0.5 * Math.PI, Math.PI, Math.PI, 1.5 * Math.PI, 1.5 * Math.PI, 2 * Math.PI, 2 * Math.PI };
+      s.m_knots_v = new[] { -0.5 * Math.PI, -0.5 * Math.PI, 0, 0, 0.5 * Math.PI, 0.5 * Math.PI };
+      return s;
+    }
+  }
+}

@@ -1,0 +1,45 @@
+// Stand-in for the host's surface of revolution: a profile curve turned about an axis through an angle.
+using System;
+using System.Collections.Generic;
+
+namespace Rhino.Geometry
+{
+  [Serializable]
+  public class RevSurface : Surface
+  {
+    Curve m_curve;
+    Line m_axis;
+    Interval m_angle;
+
+    RevSurface() { }
+
+    /// <summary>u is the angle (radians), v the profile curve's parameter.</summary>
+    public static RevSurface Create(Curve revoluteCurve, Line axisOfRevolution, double startAngleRadians, double endAngleRadians)
+    {
+      if (revoluteCurve == null || !axisOfRevolution.IsValid || axisOfRevolution.Length <= 0 || endAngleRadians <= startAngleRadians) return null;
+      return new RevSurface { m_curve = (Curve)revoluteCurve.Duplicate(), m_axis = axisOfRevolution, m_angle = new Interval(startAngleRadians, endAngleRadians) };
+    }
+    public static RevSurface Create(Curve revoluteCurve, Line axisOfRevolution) { return Create(revoluteCurve, axisOfRevolution, 0, 2 * Math.PI); }
+    public static RevSurface Create(Line revoluteLine, Line axisOfRevolution, double startAngleRadians, double endAngleRadians)
+    {
+      return Create(new LineCurve(revoluteLine), axisOfRevolution, startAngleRadians, endAngleRadians);
+    }
+
+    public Curve Curve => (Curve)m_curve.Duplicate();
+    public Line Axis => m_axis;
+    public Interval Angle => m_angle;
+    public override bool IsClosed(int direction) { return direction == 0 ? Math.Abs(m_angle.Length - 2 * Math.PI) <= RhinoMath.ZeroTolerance : m_curve.IsClosed; }
+    public override Interval Domain(int direction) { return direction == 0 ? m_angle : m_curve.Domain; }
+    internal override Point3d Evaluate(double u, double v)
+    {
+      var p = m_curve.PointAt(v);
+      return Geometry.Transform.Rotation(u, m_axis.Direction, m_axis.From) * p;
+    }
+    internal override void ApplyTransform(Transform xform)
+    {
+      m_curve.Transform(xform);
+      var a = m_axis; a.Transform(xform); m_axis = a;
+    }
+    internal override GeometryBase DuplicateShallowCopy() { var s = (RevSurface)base.DuplicateShallowCopy(); s.m_curve = (Curve)m_curve.Duplicate(); return s; }
+  }
+}

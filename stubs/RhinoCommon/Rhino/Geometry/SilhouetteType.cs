@@ -1,0 +1,8 @@
+// Stand-in for the host's kinds of silhouette curves.
+namespace Rhino.Geometry
+{
+  public enum SilhouetteType
+  {
+    None = 0, Projecting = 1, TangentProjects = 2, Tangent = 4, Crease = 8, Boundary = 16, NonManifold = 32, SectionCut = 64, MiscellaneousFeature = 128, DraftCurve = 256
+  }
+}

@@ -1,0 +1,54 @@
+// Stand-in for the host's volume mass properties: volume and volume centroid of closed meshes and breps,
+// from the divergence theorem over their triangles.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace Rhino.Geometry
+{
+  public sealed class VolumeMassProperties : IDisposable
+  {
+    VolumeMassProperties(double volume, Point3d centroid) { Volume = volume; Centroid = centroid; }
+
+    public double Volume { get; }
+    public double VolumeError => 0.0;
+    public Point3d Centroid { get; }
+    public Vector3d CentroidError => Vector3d.Zero;
+    public void Dispose() { }
+
+    static VolumeMassProperties FromTriangles(IEnumerable<(Point3d a, Point3d b, Point3d c)> triangles)
+    {
+      double v = 0, x = 0, y = 0, z = 0;
+      foreach (var t in triangles)
+      {
+        // signed volume of the tetrahedron (origin, a, b, c)
+        double tv = (t.a.X * (t.b.Y * t.c.Z - t.b.Z * t.c.Y) - t.a.Y * (t.b.X * t.c.Z - t.b.Z * t.c.X) + t.a.Z * (t.b.X * t.c.Y - t.b.Y * t.c.X)) / 6.0;
+        v += tv;
+        x += tv * (t.a.X + t.b.X + t.c.X) / 4; y += tv * (t.a.Y + t.b.Y + t.c.Y) / 4; z += tv * (t.a.Z + t.b.Z + t.c.Z) / 4;
+      }
+      if (v == 0) return null;
+      var c = new Point3d(x / v, y / v, z / v);
+      return new VolumeMassProperties(Math.Abs(v), c);
+    }
+    public static VolumeMassProperties Compute(Mesh mesh)
+    {
+      if (mesh == null || !mesh.IsClosed) return null;
+      var tris = new List<(Point3d, Point3d, Point3d)>();
+      foreach (var f in mesh.m_faces)
+      {
+        Point3d a = mesh.m_vertices[f.A], b = mesh.m_vertices[f.B], c = mesh.m_vertices[f.C];
+        tris.Add((a, b, c));
+        if (f.IsQuad) tris.Add((a, c, mesh.m_vertices[f.D]));
+      }
+      return FromTriangles(tris);
+    }
+    public static VolumeMassProperties Compute(Brep brep)
+    {
+      if (brep == null || !brep.IsSolid) return null;
+      var tris = new List<(Point3d, Point3d, Point3d)>();
+      foreach (var f in brep.m_faces) for (int i = 1; i + 1 < f.Count; i++) tris.Add((f[0], f[i], f[i + 1]));
+      return FromTriangles(tris);
+    }
+    public static VolumeMassProperties Compute(Surface surface) { var b = surface?.ToBrep(); return b == null ? null : Compute(b); }
+  }
+}

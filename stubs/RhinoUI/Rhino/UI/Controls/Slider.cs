@@ -1,0 +1,46 @@
+// Stand-in for the host's slider control: one or two values within a range; Value1 is clamped to it.
+using System;
+using System.ComponentModel;
+using System.Runtime.CompilerServices;
+using Eto.Forms;
+
+namespace Rhino.UI.Controls
+{
+  public class Slider : Drawable, INotifyPropertyChanged
+  {
+    public Slider() : this(null, false) { }
+    public Slider(object owner) : this(owner, false) { }
+    public Slider(object owner, bool reverse) { Owner = owner; Reverse = reverse; }
+    public object Owner { get; }
+    public bool Reverse { get; }
+    public new event PropertyChangedEventHandler PropertyChanged;
+    void Raise([CallerMemberName] string name = null) { PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(name)); }
+
+    double m_min = 0, m_max = 100;
+    double? m_value1, m_value2;
+    public double Minimum => m_min;
+    public double Maximum => m_max;
+    public void SetMinMax(double min, double max)
+    {
+      m_min = Math.Min(min, max); m_max = Math.Max(min, max);
+      if (m_value1.HasValue) Value1 = m_value1;
+      if (m_value2.HasValue) Value2 = m_value2;
+    }
+    double Clamp(double v) { return Math.Max(m_min, Math.Min(m_max, v)); }
+    public double? Value1
+    {
+      get { return m_value1; }
+      set { var v = value.HasValue ? Clamp(value.Value) : (double?)null; if (v == m_value1) return; m_value1 = v; Raise(); }
+    }
+    public double? Value2
+    {
+      get { return m_value2; }
+      set { var v = value.HasValue ? Clamp(value.Value) : (double?)null; if (v == m_value2) return; m_value2 = v; Raise(); }
+    }
+    public int Decimals { get; set; } = 2;
+    public double Increment { get; set; }
+    public bool ShowSettings { get; set; } = true;
+    public bool NewUIStyle { get; set; }
+    public bool ShowText { get; set; } = true;
+  }
+}

@@ -1,0 +1,8 @@
+// Stand-in for the host's Eto helpers: the host's window style (nothing to draw here).
+namespace Rhino.UI
+{
+  public static class RhinoEtoExtensions
+  {
+    public static void UseRhinoStyle(this Eto.Forms.Window window) { if (window != null) window.Style = "RhinoStyle"; }
+  }
+}

@@ -1,0 +1,10 @@
+// Stand-in for the older host API's read-only geometry.
+namespace RMA.OpenNURBS
+{
+  public interface IOnGeometry
+  {
+    bool IsValid();
+    OnBoundingBox BoundingBox();
+    OnGeometry DuplicateGeometry();
+  }
+}

@@ -1,0 +1,187 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using Eto.Forms;
+using GhPython.MacForms;
+using Rhino.Runtime.Code;
+using RhinoCodeEditor;
+using RhinoCodeEditor.Themes;
+using RhinoCodePlatform.Rhino3D;
+using Xunit;
+
+namespace Tests
+{
+  public class ScriptEditorTests : IDisposable
+  {
+    readonly Host.CommandRegistry m_registry = new Host.CommandRegistry();
+    readonly string m_folder = Path.Combine(Path.GetTempPath(), "script-editor-tests-" + Guid.NewGuid().ToString("N"));
+
+    public ScriptEditorTests()
+    {
+      EtoPlatform.Start();
+      RhinoCode.SetDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-tests"));
+      Directory.CreateDirectory(m_folder);
+      m_registry.LoadAssembly(typeof(Rhino3DPlugIn).Assembly, TextWriter.Null);
+    }
+
+    public void Dispose()
+    {
+      foreach (var rce in RCE.Editors.ToArray())
+        rce.Close();
+      ThemeRegistry.TrySetActiveTheme("light");
+      Directory.Delete(m_folder, true);
+    }
+
+    string Script(string name, string text)
+    {
+      var path = Path.Combine(m_folder, name);
+      File.WriteAllText(path, text);
+      return path;
+    }
+
+    static T Shown<T>(Action action) where T : Window
+    {
+      T shown = null;
+      EventHandler<Eto.Headless.ShowingEventArgs> handler = (s, e) => { if (e.Widget is T t) shown = t; };
+      Eto.Headless.HeadlessPlatform.Showing += handler;
+      try { action(); }
+      finally { Eto.Headless.HeadlessPlatform.Showing -= handler; }
+      return shown;
+    }
+
+    /// <summary>Types the text one key at a time, as the keyboard does.</summary>
+    static void Type(Ed.Eto.EdEditor ed, string text)
+    {
+      foreach (var c in text)
+        ed.InsertText(c.ToString());
+    }
+
+    static void WaitFor(Func<bool> condition)
+    {
+      var until = DateTime.Now.AddSeconds(20);
+      while (!condition() && DateTime.Now < until)
+        Thread.Sleep(20);
+      Assert.True(condition());
+    }
+
+    [Fact]
+    public void HostCommandsOpenTheEditor()
+    {
+      var window = Shown<Form>(() => m_registry.RunLine("ScriptEditor"));
+
+      Assert.Equal("Script Editor", window.Title);
+      var rce = Assert.Single(RCE.Editors);
+      Assert.Same(window, rce.Window);
+      Assert.Equal(EditorState.Ready, rce.ActiveState.CurrentState);
+
+      var path = Script("hello.cs", "// #! csharp\nConsole.WriteLine(\"hello\");\n");
+      m_registry.RunLine("-ScriptEditor " + path);
+
+      Assert.Same(rce, Assert.Single(RCE.Editors));
+      Assert.Equal("hello.cs", rce.ActiveState.ActiveCode.Code.Title);
+      Assert.Equal("// #! csharp\nConsole.WriteLine(\"hello\");\n", rce.ActiveState.ActiveCode.Control.Text);
+    }
+
+    [Fact]
+    public void ScriptIsEditedSavedAndRunWithItsOutputAndErrors()
+    {
+      var path = Script("sum.cs", "// #! csharp\nint a = 2;\nConsole.WriteLine(a + 3);\n");
+      m_registry.RunLine("-ScriptEditor " + path);
+      var rce = RCE.Editors.Single();
+      var editor = rce.ActiveState.ActiveCode;
+
+      editor.Control.CaretIndex = editor.Control.Text.IndexOf("3);");
+      editor.Control.InsertText("40 + ");
+      Assert.True(editor.IsModified);
+      Assert.True(rce.Execute("editor.saveCode"));
+      Assert.False(editor.IsModified);
+      Assert.Equal("// #! csharp\nint a = 2;\nConsole.WriteLine(a + 40 + 3);\n", File.ReadAllText(path));
+
+      Assert.True(rce.Execute("editor.runCode"));
+      Assert.Equal("45", rce.Console.Output.Trim());
+      Assert.Empty(rce.Console.Problems);
+
+      editor.Control.Text = "// #! csharp\nint a = 2;\nConsole.WriteLine(a +);\n";
+      rce.Execute("editor.runCode");
+      var problem = Assert.Single(rce.Console.Problems);
+      Assert.StartsWith("Error (line 3):", problem);
+      Assert.Contains(problem, rce.Console.Output);
+      Assert.Equal(3, Assert.Single(editor.Control.Markers).Line);
+      Assert.True(rce.ActiveState.NotificationIsError);
+
+      editor.Control.Text = "// #! csharp\nint a = 0;\nConsole.WriteLine(\"before\");\nConsole.WriteLine(1 / a);\n";
+      rce.Execute("editor.runCode");
+      Assert.StartsWith("before", rce.Console.Output);
+      Assert.Contains(rce.Console.Problems, p => p.Contains("DivideByZeroException") || p.Contains("divi"));
+    }
+
+    [Fact]
+    public void FindAndReplaceWorksOnTheScriptText()
+    {
+      m_registry.RunLine("ScriptEditor");
+      var rce = RCE.Editors.Single();
+      var editor = rce.NewCode("// #! csharp\nvar x = 1;\nx = x + 1;\nConsole.WriteLine(x);\n");
+
+      var form = Shown<FindAndReplaceForm>(() => rce.Execute("editor.findReplace"));
+      form.FindChild<TextArea>("findText").Text = "x";
+      WaitFor(() => form.FindChild<Label>("hitsLbl").Text == "4 hits");
+
+      form.FindChild<TextArea>("replaceText").Text = "count";
+      form.FindChild<Button>("replaceBtn").PerformClick();
+      WaitFor(() => editor.Control.Text.StartsWith("// #! csharp\nvar count = 1;"));
+      WaitFor(() => form.FindChild<Label>("hitsLbl").Text == "3 hits");
+
+      form.FindChild<CheckBox>("replaceAllChk").Checked = true;
+      form.FindChild<Button>("replaceBtn").PerformClick();
+      WaitFor(() => form.FindChild<Label>("hitsLbl").Text == "0 hits");
+      Assert.Equal("// #! csharp\nvar count = 1;\ncount = count + 1;\nConsole.WriteLine(count);\n", (string)editor.Code.Text);
+    }
+
+    [Fact]
+    public void AutocompleteAndSignatureHelpListWhatTheLanguageGives()
+    {
+      m_registry.RunLine("ScriptEditor");
+      var editor = RCE.Editors.Single().NewCode("// #! csharp\nvar name = \"abc\";\n");
+      var ed = editor.Control;
+      ed.CaretIndex = ed.Text.Length;
+
+      Type(ed, "name.");
+      WaitFor(() => ed.HasCompletions);
+      Assert.Contains(ed.CompletionItems, i => i.label == "Substring" && i.kind == "Method");
+      Assert.Contains(ed.CompletionItems, i => i.label == "Length" && i.kind == "Property");
+      Assert.DoesNotContain(ed.CompletionItems, i => i.label == "Format");
+
+      Type(ed, "Subs");
+      Assert.Equal("Substring", ed.SelectedCompletionItem.label);
+      ed.AcceptCompletion();
+      Assert.EndsWith("name.Substring", ed.Text);
+
+      Type(ed, "(");
+      WaitFor(() => ed.HasSignatureHelp);
+      Assert.Contains(ed.SignatureHelpItems, s => s.parameters.Select(p => p.label).SequenceEqual(new[] { "int startIndex", "int length" }));
+      Type(ed, "1,");
+      Assert.Equal(1, ed.ActiveParameter);
+    }
+
+    [Fact]
+    public void ThemesSwitch()
+    {
+      m_registry.RunLine("ScriptEditor");
+      var rce = RCE.Editors.Single();
+      var editor = rce.NewCode("// #! csharp\nint a = 1;\n");
+
+      Assert.True(rce.Execute("editor.theme.dark"));
+
+      Assert.Same(ThemeRegistry.Find("dark"), ThemeRegistry.ActiveTheme);
+      Assert.Equal(Ed.Eto.BuiltInTheme.VisualStudioDark, editor.Control.Theme);
+      Assert.Equal(Rhino.Runtime.Code.Display.Appearance.Dark, editor.Theme.Appearance);
+      Assert.Equal(ThemeRegistry.ActiveTheme.BackgroundColor, rce.Window.BackgroundColor);
+      Assert.True(rce.GetCommand("editor.theme.dark").Highlighted);
+      Assert.False(rce.GetCommand("editor.theme.light").Highlighted);
+
+      rce.Execute("editor.theme.highContrast");
+      Assert.Equal(Ed.Eto.BuiltInTheme.HighContrastBlack, editor.Control.Theme);
+    }
+  }
+}
