@@ -100,6 +100,34 @@ Namespace Grasshopper
     End Property
 #End Region
 
+#Region "recent files and associations"
+    Private Shared m_mruServer As GUI.MRU.GH_MRU_Server
+    Private Shared m_associations As GUI.GH_DocumentAssociations
+
+    Public Shared ReadOnly Property IsMruServer As Boolean
+      Get
+        Return m_mruServer IsNot Nothing
+      End Get
+    End Property
+    Public Shared ReadOnly Property MruServer As GUI.MRU.GH_MRU_Server
+      Get
+        If m_mruServer Is Nothing Then m_mruServer = New GUI.MRU.GH_MRU_Server(IO.Path.Combine(Folders.SettingsFolder, "grasshopper_mru.txt"))
+        Return m_mruServer
+      End Get
+    End Property
+    Public Shared ReadOnly Property IsDocumentAssociationServer As Boolean
+      Get
+        Return m_associations IsNot Nothing
+      End Get
+    End Property
+    Public Shared ReadOnly Property DocumentAssociationServer As GUI.GH_DocumentAssociations
+      Get
+        If m_associations Is Nothing Then m_associations = New GUI.GH_DocumentAssociations(IO.Path.Combine(Folders.SettingsFolder, "grasshopper_associations.txt"))
+        Return m_associations
+      End Get
+    End Property
+#End Region
+
 #Region "editor and canvas"
     Private Shared m_documentEditor As GH_DocumentEditor
     Private Shared m_activeCanvas As GH_Canvas

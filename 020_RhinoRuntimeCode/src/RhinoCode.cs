@@ -950,7 +950,11 @@ namespace Rhino.Runtime.Code
       // Only failures during restore return false. A null argument still throws.
       try
       {
-        code.RestorePackages(progress);
+        // A restore without a progress report takes the overload that reports none.
+        if (progress is null)
+          code.RestorePackages();
+        else
+          code.RestorePackages(progress);
         return true;
       }
       catch
@@ -973,7 +977,10 @@ namespace Rhino.Runtime.Code
       try
       {
         var code = ICodeExtensions.CreateCode(icode);
-        code.RestorePackages(progress);
+        if (progress is null)
+          code.RestorePackages();
+        else
+          code.RestorePackages(progress);
         return true;
       }
       catch

@@ -482,7 +482,7 @@ namespace RhinoCodePlatform.Projects
     /// <returns></returns>
     public virtual Rhino3DProject CreateRhinoProject()
     {
-      // Only commands that can execute and have Default exposure are carried over. Hidden or
+      // Only commands that can execute and have Expose exposure are carried over. Hidden or
       // restricted commands and component sources are left out.
       IEnumerable<Rhino3DProjectCode> commands =
         GetCodes().OfType<Rhino3DCommand>()

@@ -41,8 +41,13 @@ namespace Host
       if (!windows)
       {
         string line;
+        Idle();
         while ((line = TakeLine()) != null)
+        {
           if (!registry.RunLine(line)) break;
+          Idle();
+        }
+        Rhino.RhinoApp.RaiseClosing();
         return 0;
       }
 
@@ -59,12 +64,21 @@ namespace Host
             if (!registry.RunLine(line)) { timer.Stop(); Application.Exit(); }
           }
           else if (s_lines.IsCompleted) { timer.Stop(); Application.Exit(); }
+          else Idle();
         }
         finally { s_running = false; }
       };
       timer.Start();
       Application.Run();
+      Rhino.RhinoApp.RaiseClosing();
       return 0;
+    }
+
+    /// <summary>Tells the plug-ins that the host has nothing to do.</summary>
+    static void Idle()
+    {
+      try { Rhino.RhinoApp.RaiseIdle(); }
+      catch (Exception ex) { Console.WriteLine("Idle handler failed: {0}", ex.Message); }
     }
 
     static string TakeLine()

@@ -157,6 +157,11 @@ internal static class UnsafeNativeMethods
   internal static bool Markup_Active_View(uint docSerialNumber, ref Rhino.Geometry.Plane plane) { return false; }
   #endregion
 
+  /// <summary>Cancels a mouse capture or menu of the main window: there is none here.</summary>
+  internal static void CRhinoApp_WM_CANCELMODE() { }
+  /// <summary>Gives the command line the keyboard: the console has it already.</summary>
+  internal static void CRhinoApp_ActivateCommandWindowCaret() { }
+
   #region layer utilities (the document's layers)
   /// <summary>Fills the array with the indices of the layers of the selected objects; returns their count.</summary>
   internal static int CRhinoLayerUtilities_ExpandSelectObjectlayers(uint docSerialNumber, IntPtr pLayerIndices)
@@ -170,5 +175,28 @@ internal static class UnsafeNativeMethods
     array.m_items.AddRange(indices);
     return array.m_items.Count;
   }
+  #endregion
+
+  #region render window
+  /// <summary>Closes the render window; false when none is open (the stand-in opens none).</summary>
+  internal static bool RHC_CloseRenderWindow() { return false; }
+  #endregion
+
+  #region object manager
+  /// <summary>Points the block instance with the id at another definition, keeping its placement.</summary>
+  internal static bool RhinoObjectManager_Helper_SetInstanceDefinition(uint docSerialNumber, Guid instanceId, Guid instanceDefinitionId)
+  {
+    var doc = Rhino.RhinoDoc.FromRuntimeSerialNumber(docSerialNumber);
+    var obj = doc?.Objects.FindId(instanceId) as Rhino.DocObjects.InstanceObject;
+    if (obj == null || doc.InstanceDefinitions.FindId(instanceDefinitionId) == null) return false;
+    obj.m_geometry = new Rhino.Geometry.InstanceReferenceGeometry(instanceDefinitionId, obj.InstanceXform);
+    return true;
+  }
+  #endregion
+
+  #region window positions
+  /// <summary>Set when the saved window positions are to be reset at the next start.</summary>
+  internal static bool ResetWindowPositions;
+  internal static void CRhCommandsCallbacks_SetResetWindowPositions(bool reset) { ResetWindowPositions = reset; }
   #endregion
 }

@@ -8,6 +8,10 @@ using Xunit;
 
 namespace Tests
 {
+  /// <summary>The host command tests share the console and the active document: they run alone.</summary>
+  [CollectionDefinition("Host commands", DisableParallelization = true)]
+  public class HostCommandsCollection { }
+
   /// <summary>Runs the host commands of part 003 from the host's command registry on a fresh document.</summary>
   [Collection("Host commands")]
   public class CommandsTests

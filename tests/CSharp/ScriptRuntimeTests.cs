@@ -125,5 +125,26 @@ namespace Tests
       Assert.Equal(3, error.Trace.Reference.Position.LineNumber);
       Assert.Contains(error.Trace, line => line.Text.StartsWith("ZeroDivisionError"));
     }
+
+    [Fact]
+    public void Python3SyntaxErrorNamesItsLine()
+    {
+      var code = RhinoCode.CreateCode("#! python 3\nx = 1\ny = (x +\n");
+
+      var error = Assert.Throws<CompileException>(() => code.Build(new BuildContext()));
+
+      Assert.Equal(3, error.Diagnosis.First().Reference.Position.LineNumber);
+    }
+
+    [Fact]
+    public void Python3PrintGoesToTheRunOutputStream()
+    {
+      var code = RhinoCode.CreateCode("#! python 3\nprint('hello', 1 + 2)\n");
+      var stream = new MemoryStream();
+
+      code.Run(new RunContext("test") { OutputStream = stream });
+
+      Assert.Equal("hello 3\n", System.Text.Encoding.UTF8.GetString(stream.ToArray()));
+    }
   }
 }

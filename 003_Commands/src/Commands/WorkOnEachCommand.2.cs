@@ -15,7 +15,6 @@ using Rhino.Input.Custom;
 using Rhino.Runtime;
 using Rhino.UI;
 using Rhino.UI.Controls;
-using ApplicationSettings = Rhino.ApplicationSettings;
 using Command = Rhino.Commands.Command;
 
 namespace Commands.Commands

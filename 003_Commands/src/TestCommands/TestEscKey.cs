@@ -15,7 +15,7 @@ using Rhino.UI.ViewModels;
 
 namespace Commands.TestCommands {
   [CommandStyle(Style.ScriptRunner)]
-  public class TestEscKey : Command
+  public class TestEscKey : Rhino.Commands.Command
   {
     public override string EnglishName => "TestEscKey";
 

@@ -15,7 +15,7 @@ using Rhino.UI.ViewModels;
 
 namespace Commands.TestCommands {
   [CommandStyle(Style.ScriptRunner)]
-  public class TestPrint : Command
+  public class TestPrint : Rhino.Commands.Command
   {
     public override string EnglishName => "TestPrint";
 

@@ -6,6 +6,7 @@ using Eto.Forms;
 using Rhino.Runtime.Notifications;
 using Rhino.UI;
 using Rhino.UI.Controls;
+using Notification = Rhino.Runtime.Notifications.Notification;
 using Binding = Eto.Forms.Binding;
 using Color = System.Drawing.Color;
 
@@ -57,7 +58,7 @@ namespace Commands.UI
           DataCell = new ImageViewCell
           {
             ImageInterpolation = ImageInterpolation.High,
-            Binding = Binding.Property<Notification, Notification.Severity>(n => n.SeverityLevel).Convert(r =>
+            Binding = Binding.Property<Notification, Notification.Severity>(n => n.SeverityLevel).Convert<Image>(r =>
             {
               // Any failure while loading the icon leaves the cell empty rather than breaking the
               // row.

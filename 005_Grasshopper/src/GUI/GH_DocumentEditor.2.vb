@@ -8,7 +8,7 @@ Imports Grasshopper.Kernel.Types
 
 Namespace Grasshopper.GUI
 
-  Partial Class GH_DocumentEditor
+  Partial Public Class GH_DocumentEditor
     Inherits Windows.Forms.Form
 
   End Class

@@ -1,6 +1,6 @@
 Namespace Grasshopper.GUI
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Class GH_VariableParameterManager
+Partial Public Class GH_VariableParameterManager
   Inherits System.Windows.Forms.Form
 
   'Form overrides dispose to clean up the component list.

@@ -40,6 +40,8 @@ Namespace Grasshopper.Kernel
   ''' </summary>
   <EditorBrowsable(EditorBrowsableState.Never)>
   Public Interface IGH_VarParamComponent
+    ReadOnly Property IsInputVariable As Boolean
+    ReadOnly Property IsOutputVariable As Boolean
     Function IsVariableParam(e As GH_VarParamEventArgs) As Boolean
     Function ConstructVariable(e As GH_VarParamEventArgs) As IGH_Param
     Sub ManagerConstructed(side As GH_VarParamSide, manager As GUI.GH_VariableParameterManager)

@@ -25,6 +25,8 @@ Namespace Grasshopper.Kernel
         Private m_mutable_nickname As Boolean = True
         ''' <summary>Represents the underlying "preview" flag.</summary>
         Protected m_Preview As Boolean = True
+        ''' <summary>Locked objects take no part in solutions.</summary>
+        Private m_locked As Boolean = False
 #End Region 'Members
 #Region "Dependencies"
         ''' <summary>Returns true if this object depends on the given potential source.</summary>
@@ -359,6 +361,17 @@ Namespace Grasshopper.Kernel
             Return Instances.ActiveRhinoDoc.CreateDefaultAttributes()
         End Function
 #End Region 'Geometry Baking
+#Region "Locking"
+        ''' <summary>Gets or sets whether this object is locked (disabled). Locked objects are skipped by solutions.</summary>
+        Public Overridable Property Locked() As Boolean Implements IGH_ActiveObject.Locked
+            Get
+                Return m_locked
+            End Get
+            Set(ByVal value As Boolean)
+                m_locked = value
+            End Set
+        End Property
+#End Region 'Locking
 #Region "IO implementation"
         Public Overrides Function Write(ByVal writer As GH_IO.Serialization.GH_IWriter) As Boolean
             ' The base result is what is returned; the two flag writes below do not change it.
@@ -366,6 +379,7 @@ Namespace Grasshopper.Kernel
             ' The keys "Preview" and "Mutable" must match those checked in Read.
             writer.SetBoolean("Preview", Me.PreviewGeometry)
             writer.SetBoolean("Mutable", Me.MutableNickName)
+            If Me.Locked Then writer.SetBoolean("Enabled", False)
 
             Return rc
         End Function
@@ -384,6 +398,7 @@ Namespace Grasshopper.Kernel
             Else
                 Me.MutableNickName = True
             End If
+            Me.Locked = reader.ItemExists("Enabled") AndAlso Not reader.GetBoolean("Enabled")
             Return rc
         End Function
 

@@ -196,6 +196,10 @@ Namespace Grasshopper.Kernel
             Next
         End Sub
 
+        ''' <summary>Adds the render geometry of this component; components with custom render output override it.</summary>
+        Public Overridable Sub AppendRenderGeometry(ByVal args As GH_RenderArgs)
+        End Sub
+
         Public Overridable Sub DrawViewportMeshes(ByVal args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportMeshes
             For Each iParam As IGH_Param In Params.Output
                 Dim preview As IGH_PreviewObject = TryCast(iParam, IGH_PreviewObject)

@@ -95,7 +95,9 @@ Namespace Grasshopper.Kernel
       If (ToBox_Primary(data, b0)) Then destination = Math.Abs(b0.Area) : Return True
 
       ' Wrapped annotations are unwrapped so the branch below handles them.
+#If MODEL_CONTENT Then
       If (TypeOf (data) Is GH_AnnotationBase) Then data = DirectCast(data, GH_AnnotationBase).Value
+#End If
 
 
       'Legacy Annoations

@@ -651,6 +651,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToAnnotationBase_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.AnnotationBase) As Boolean
       Return ToGeometryBase_Primary(Of Rhino.Geometry.AnnotationBase, GH_AnnotationBase)(data, rc)
     End Function
+#If MODEL_CONTENT Then
     ''' <summary>
     ''' The caller must pass both the exact geometry type R and its exact wrapper type G. Derived
     ''' types match neither check.
@@ -665,6 +666,7 @@ Namespace Grasshopper.Kernel
 
       Return False
     End Function
+#End If
 #End Region
 
 #Region "Rhino.Geometry.ClippingPlaneSurface"

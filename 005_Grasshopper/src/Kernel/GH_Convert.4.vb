@@ -544,6 +544,7 @@ Namespace Grasshopper.Kernel
         rc.Transform(xform)
         Return True
       End If
+#If MODEL_CONTENT Then
       If (g = GH_TypeLib.id_gh_instancereference) Then
         Dim gh_ir As GH_InstanceReference = DirectCast(data, GH_InstanceReference)
         Dim ir As Rhino.Geometry.InstanceReferenceGeometry = gh_ir.Value
@@ -558,18 +559,21 @@ Namespace Grasshopper.Kernel
         rc.Transform(xform)
         Return True
       End If
+#End If
 
       If (g = GH_TypeLib.id_rc_hatch) Then
         Dim hatch As Hatch = DirectCast(data, Hatch)
         rc = hatch.Plane
         Return True
       End If
+#If MODEL_CONTENT Then
       If (g = GH_TypeLib.id_gh_hatch) Then
         Dim gh_hatch As GH_Hatch = DirectCast(data, GH_Hatch)
         Dim hatch As Hatch = gh_hatch.Value
         rc = hatch.Plane
         Return True
       End If
+#End If
 
       If (g = GH_TypeLib.id_rc_detailview) Then
         Dim view As DetailView = DirectCast(data, DetailView)
@@ -578,6 +582,7 @@ Namespace Grasshopper.Kernel
         rc = New Plane(bbox.Center, Vector3d.XAxis, Vector3d.YAxis)
         Return True
       End If
+#If MODEL_CONTENT Then
       If (g = GH_TypeLib.id_gh_detailview) Then
         Dim gh_view As GH_DetailView = DirectCast(data, GH_DetailView)
         Dim view As DetailView = gh_view.Value
@@ -585,9 +590,12 @@ Namespace Grasshopper.Kernel
         rc = New Plane(bbox.Center, Vector3d.XAxis, Vector3d.YAxis)
         Return True
       End If
+#End If
 
       ' Annotation special case
+#If MODEL_CONTENT Then
       If (TypeOf data Is GH_AnnotationBase) Then data = DirectCast(data, GH_AnnotationBase).Value
+#End If
       If (TypeOf data Is AnnotationBase) Then
         Dim annotation As AnnotationBase = DirectCast(data, AnnotationBase)
         rc = annotation.Plane

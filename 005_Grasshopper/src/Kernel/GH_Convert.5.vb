@@ -78,6 +78,7 @@ Namespace Grasshopper.Kernel
           rc = New Rectangle3d(b.Plane, b.X, b.Y)
           Return True
 
+#If MODEL_CONTENT Then
         Case GH_TypeLib.id_gh_detailview
           Dim view = CType(data, GH_DetailView).Value
           Dim b = New Box(CType(view, GeometryBase).GetBoundingBox(True))
@@ -85,6 +86,7 @@ Namespace Grasshopper.Kernel
           ' box centre.
           b.RepositionBasePlane(b.Center)
           rc = New Rectangle3d(b.Plane, b.X, b.Y)
+#End If
           Return True
 
 #End Region
@@ -571,11 +573,13 @@ Namespace Grasshopper.Kernel
           If rc IsNot Nothing Then rc.Faces.ShrinkFaces()
           Return rc IsNot Nothing
 
+#If MODEL_CONTENT Then
         Case GH_TypeLib.id_gh_hatch
           Dim htch = CType(data, GH_Hatch)
           rc = If(htch.Value Is Nothing, Nothing, htch.Value.ToBrep())
           If rc IsNot Nothing Then rc.Faces.ShrinkFaces()
           Return rc IsNot Nothing
+#End If
       End Select
 
       Dim crv As Curve = Nothing

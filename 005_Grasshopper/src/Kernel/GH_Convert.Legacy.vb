@@ -111,6 +111,7 @@ Namespace Grasshopper.Kernel
 
       Return False
     End Function
+#If MODEL_CONTENT Then
     Public Shared Function ToGHHatch_Primary(data As Object, ByRef target As GH_Hatch) As Boolean
       If data Is Nothing Then Return False
 
@@ -430,6 +431,7 @@ Namespace Grasshopper.Kernel
 
       Return False
     End Function
+#End If
     Public Shared Function ToGHLight_Primary(data As Object, ByRef target As GH_Light) As Boolean
       If data Is Nothing Then Return False
 
@@ -457,6 +459,7 @@ Namespace Grasshopper.Kernel
 
       Return False
     End Function
+#If MODEL_CONTENT Then
     Public Shared Function ToGHClippingPlane_Primary(data As Object, ByRef target As GH_ClippingPlane) As Boolean
       If data Is Nothing Then Return False
 
@@ -484,6 +487,7 @@ Namespace Grasshopper.Kernel
 
       Return False
     End Function
+#End If
 
 #End Region
 

@@ -18,6 +18,7 @@ Namespace Grasshopper.Kernel
 
 #Region "Writings"
 
+#If MODEL_CONTENT Then
     ''' <summary>
     ''' Primary tries only direct matches, Secondary only lenient ones, and Both tries Primary first
     ''' and falls back to Secondary. Any other level fails without touching target. The other
@@ -226,6 +227,7 @@ Namespace Grasshopper.Kernel
         Case Else : Return False
       End Select
     End Function
+#End If
     Public Shared Function ToGHLight(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Light) As Boolean
       Select Case conversion_level
         Case GH_Conversion.Primary : Return ToGHLight_Primary(data, target)
@@ -236,6 +238,7 @@ Namespace Grasshopper.Kernel
         Case Else : Return False
       End Select
     End Function
+#If MODEL_CONTENT Then
     Public Shared Function ToGHClippingPlane(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_ClippingPlane) As Boolean
       Select Case conversion_level
         Case GH_Conversion.Primary : Return ToGHClippingPlane_Primary(data, target)
@@ -246,6 +249,7 @@ Namespace Grasshopper.Kernel
         Case Else : Return False
       End Select
     End Function
+#End If
 
 #End Region
 

@@ -243,6 +243,7 @@ Namespace Grasshopper.Kernel
       End Get
     End Property
 
+#If REMOTE_PANEL Then
     Friend ReadOnly Property RemoteControlPanel As GUI.RemotePanel.RemoteControlPanel
       Get
         ' RhinoDocument can be Nothing, for example before the host has a document, so there is no
@@ -254,6 +255,7 @@ Namespace Grasshopper.Kernel
         )
       End Get
     End Property
+#End If
 #End Region
 
 #Region "document constants"

@@ -461,9 +461,16 @@ Namespace Grasshopper.Kernel
             End Get
         End Property
 
-        Public Overridable ReadOnly Property Icon_24x24() As Bitmap Implements IGH_DocumentObject.Icon_24x24
+        ''' <summary>The 24x24 icon of the object type when derived types supply it under this name.</summary>
+        Protected Overridable ReadOnly Property Internal_Icon_24x24() As Bitmap
             Get
                 Return Icon
+            End Get
+        End Property
+
+        Public Overridable ReadOnly Property Icon_24x24() As Bitmap Implements IGH_DocumentObject.Icon_24x24
+            Get
+                Return Internal_Icon_24x24
             End Get
         End Property
 

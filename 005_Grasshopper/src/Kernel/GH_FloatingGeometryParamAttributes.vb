@@ -71,6 +71,15 @@ Namespace Grasshopper.Kernel
 
 #End Region
 
+#Region "Gumball Items"
+    ''' <summary>
+    ''' The gumball items of these attributes; derived attributes yield their own.
+    ''' </summary>
+    Protected Overridable Function GetGumballItems() As IEnumerable(Of ItemGumball)
+      Return New ItemGumball() {BaseGumballItem}
+    End Function
+#End Region
+
 #Region "Gumball Item"
     ''' <summary>
     ''' Every mouse handler returns True; nothing is declined.

@@ -1062,12 +1062,14 @@ Namespace Grasshopper.Kernel
       Return FormatString("{{{0}, {1}, {2}}}", x, y, z)
     End Function
 
+#If MODEL_CONTENT Then
     Public Shared Function FormatHatch(ByVal data As Types.GH_Hatch) As String
       If (data Is Nothing) Then Return "Null Hatch"
       Dim sRef As String = String.Empty
       If (data.IsReferencedGeometry) Then sRef = "Referenced "
       Return FormatString("{0}Hatch", sRef)
     End Function
+#End If
 
     Public Shared Function FormatPointCloud(ByVal data As Rhino.Geometry.PointCloud) As String
       If (data Is Nothing) Then Return "Null Pointcloud"
@@ -1079,6 +1081,7 @@ Namespace Grasshopper.Kernel
       Return data.PlainText
     End Function
 
+#If MODEL_CONTENT Then
     Public Shared Function FormatTextEntity(ByVal data As GH_TextEntity) As String
       If (data Is Nothing) Then Return "Null Text Entity"
       Dim sRef As String = String.Empty
@@ -1086,6 +1089,7 @@ Namespace Grasshopper.Kernel
 
       Return FormatTextEntity(data.Value, sRef)
     End Function
+#End If
 
     Public Shared Function FormatTextEntity(ByVal data As Rhino.Geometry.TextEntity, Optional prefix As String = "") As String
       If (data Is Nothing) Then Return "Null Text Entity"
@@ -1094,6 +1098,7 @@ Namespace Grasshopper.Kernel
       Return FormatString("{0}Text Entity ({1})", prefix, data.PlainText)
     End Function
 
+#If MODEL_CONTENT Then
     Public Shared Function FormatTextDot(ByVal data As GH_TextDot) As String
       If (data Is Nothing) Then Return "Null Text Dot"
       Dim sRef As String = String.Empty
@@ -1200,6 +1205,7 @@ Namespace Grasshopper.Kernel
       If (data.IsReferencedGeometry) Then sRef = "Referenced "
       Return FormatString("{0}Detail View", sRef)
     End Function
+#End If
 
 
     Public Shared Function FormatVector(ByVal data As GH_Vector) As String

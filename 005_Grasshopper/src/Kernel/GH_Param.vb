@@ -23,7 +23,7 @@ Namespace Grasshopper.Kernel
         Private m_kind As GH_ParamKind = GH_ParamKind.unknown
 
         'Value-Types (Generics)
-        Protected m_VolatileData As New Kernel.Data.GH_Structure(Of T)
+        Protected m_data As New Kernel.Data.GH_Structure(Of T)
 
         'Static Pseudo-Constant / Type Cache
         Protected static_type As System.Type = GetType(T)
@@ -209,11 +209,10 @@ Namespace Grasshopper.Kernel
                 Return GetType(T) 'T Is inferred from the template parameter above
             End Get
         End Property
-        Public Overridable ReadOnly Property Kind(Optional ByVal bForceRecompute As Boolean = False) As GH_ParamKind Implements IGH_Param.Kind
+        Public Overridable ReadOnly Property Kind() As GH_ParamKind Implements IGH_Param.Kind
             Get
                 ' A resolved kind is cached in m_kind, but unknown is never cached. It is worked
                 ' out again on each call until attributes and an owner make it resolvable.
-                If bForceRecompute Then m_kind = GH_ParamKind.unknown
                 If Not m_kind = GH_ParamKind.unknown Then Return m_kind
                 If Me.Attributes Is Nothing Then Return GH_ParamKind.unknown
                 ' Floating attributes need no owner lookup.
@@ -287,14 +286,14 @@ Namespace Grasshopper.Kernel
             ' more, items 0 to 9 are shown, then an arrow line, then the last item.
             If top > 11 Then top = 9
             Dim index As Integer = -1
-            For Each Data As T In m_VolatileData
+            For Each Data As T In m_data
                 index += 1
                 If index > top Then Exit For
                 lines.Add(Me.Format(Data))
             Next
             If dataCount > 12 Then
                 lines.Add("    ↓")
-                lines.Add(Me.Format(m_VolatileData.LastItem()))
+                lines.Add(Me.Format(m_data.LastItem()))
             End If
             Return String.Join(ASSERT_Util.lf, lines.ToArray)
         End Function
@@ -327,13 +326,17 @@ Namespace Grasshopper.Kernel
                 Case Else
                     Menu_AppendDisconnectAll(iMenu)
                     Menu_AppendDisconnectIndividual(iMenu)
+                    Menu_AppendConnectSources(iMenu)
                     Menu_AppendSeparator(iMenu)
                     Menu_AppendFlattenParameter(iMenu)
                     Menu_AppendSeparator(iMenu)
             End Select
         End Sub
+        ''' <summary>Appends items that create and connect typical sources; derived parameters add their own.</summary>
+        Protected Friend Overridable Sub Menu_AppendConnectSources(ByVal menu As System.Windows.Forms.ToolStripDropDown)
+        End Sub
         Private Sub Menu_StructureClicked(ByVal sender As Object, ByVal e As System.EventArgs)
-            MessageBox.Show(m_VolatileData.TopologyDescription(), "GH_Structure<T> Topology", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
+            MessageBox.Show(m_data.TopologyDescription(), "GH_Structure<T> Topology", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
         End Sub
         Protected Sub Menu_AppendDisconnectAll(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
             Menu_AppendGenericMenuItem(iMenu, "Disconnect All", AddressOf Menu_DisconnectAllItemClicked, Nothing, Nothing, Me.SourceCount > 0, False)
@@ -381,11 +384,11 @@ Namespace Grasshopper.Kernel
         Public Overrides Sub BakeGeometry(ByVal iDoc As Rhino.RhinoDoc, ByVal obj_att As Rhino.DocObjects.ObjectAttributes, ByVal obj_ids As List(Of Guid))
             ' Null items and items that are not IGH_BakeAwareData are skipped. The id of each
             ' baked object is added to obj_ids.
-            If m_VolatileData Is Nothing Then Exit Sub
-            If m_VolatileData.IsEmpty Then Exit Sub
+            If m_data Is Nothing Then Exit Sub
+            If m_data.IsEmpty Then Exit Sub
             If obj_att Is Nothing Then obj_att = GH_ActiveObject.BakeGeometryDefaultAttributes()
             Dim bakedId As Guid
-            For Each B As List(Of T) In m_VolatileData.Branches
+            For Each B As List(Of T) In m_data.Branches
                 For Each Item As T In B
                     If Item Is Nothing Then
                     ElseIf TypeOf Item Is IGH_BakeAwareData Then
@@ -414,7 +417,7 @@ Namespace Grasshopper.Kernel
             Return AddVolatileData(path, index, volaType)
         End Function
         Public Overloads Function AddVolatileData(ByVal path As Kernel.Data.GH_Path, ByVal index As Integer, ByVal iData As T) As Boolean
-            m_VolatileData.Insert(iData, path, index)
+            m_data.Insert(iData, path, index)
             Return True
         End Function
         Public Overloads Function AddVolatileDataList(ByVal path As Kernel.Data.GH_Path, ByVal iData As System.Collections.IEnumerable) As Boolean Implements IGH_Param.AddVolatileDataList
@@ -450,17 +453,17 @@ Namespace Grasshopper.Kernel
             Return AddVolatileDataList(path, volaList)
         End Function
         Public Overloads Function AddVolatileDataList(ByVal path As Kernel.Data.GH_Path, ByVal iData As List(Of T)) As Boolean
-            m_VolatileData.AppendRange(iData, path)
+            m_data.AppendRange(iData, path)
             Return True
         End Function
         Public ReadOnly Property VolatileDataCount() As Integer Implements IGH_Param.VolatileDataCount
             Get
-                Return Me.m_VolatileData.DataCount
+                Return Me.m_data.DataCount
             End Get
         End Property
         Public ReadOnly Property VolatileData() As Kernel.Data.IGH_Structure Implements IGH_Param.VolatileData
             Get
-                Return m_VolatileData
+                Return m_data
             End Get
         End Property
         ''' <summary>
@@ -483,12 +486,51 @@ Namespace Grasshopper.Kernel
 #End Region
 #End Region
 #End Region
+#Region "Casting and effects"
+        ''' <summary>
+        ''' Conversion a parameter prefers over the generic one; Nothing means no preference.
+        ''' </summary>
+        Protected Overridable Function PreferredCast(ByVal data As Object) As T
+            Return Nothing
+        End Function
+        ''' <summary>
+        ''' Converts any data into T: the preferred cast first, then a direct match, then the
+        ''' CastFrom of a fresh instance of T. Returns Nothing when no conversion succeeds.
+        ''' </summary>
+        Protected Overridable Function Cast_Object(ByVal data As Object) As T
+            If data Is Nothing Then Return Nothing
+            Dim rc As T = PreferredCast(data)
+            If rc IsNot Nothing Then Return rc
+            If TypeOf data Is T Then Return DirectCast(data, T)
+            If TypeOf data Is IGH_Goo Then
+                Dim target As T = Nothing
+                If DirectCast(data, IGH_Goo).CastTo(Of T)(target) AndAlso target IsNot Nothing Then Return target
+            End If
+            rc = InstantiateT()
+            If rc Is Nothing Then Return Nothing
+            If rc.CastFrom(data) Then Return rc
+            Return Nothing
+        End Function
+        ''' <summary>Tags that show the state of this parameter on the canvas.</summary>
+        Public Overridable ReadOnly Property StateTags() As GH_StateTagList
+            Get
+                Return New GH_StateTagList()
+            End Get
+        End Property
+        ''' <summary>Removes all data modifiers (flattening) from this parameter.</summary>
+        Public Overridable Sub RemoveEffects()
+            m_flat = False
+        End Sub
+        ''' <summary>Called once the volatile data has been collected.</summary>
+        Public Overridable Sub PostProcessData()
+        End Sub
+#End Region
 #Region "General Data-Content Accessors"
         Public Overridable ReadOnly Property TypeName() As String
             Get
                 ' The first non-null item names the type. With no data, or only nulls, a fresh
                 ' default instance of T gives the name.
-                For Each Data As T In m_VolatileData
+                For Each Data As T In m_data
                     If Not Data Is Nothing Then Return Data.TypeName
                 Next
                 Return Me.InstantiateT.TypeName
@@ -527,6 +569,7 @@ Namespace Grasshopper.Kernel
                 Case GH_ParamKind.floating, GH_ParamKind.input
                     If Sources.Count > 0 Then Me.CollectVolatileData_FromSources() Else CollectVolatileData_Custom()
                     OnVolatileDataCollected()
+                    PostProcessData()
                     Phase = GH_SolutionPhase.Computed
                 Case GH_ParamKind.unknown
                     Me.Phase = GH_SolutionPhase.Failed
@@ -547,10 +590,10 @@ Namespace Grasshopper.Kernel
                 Phase = GH_SolutionPhase.Failed
             Else
                 ' Flattening is applied to the structure returned by ShallowDuplicate, and
-                ' m_VolatileData is replaced by it, so the structure held until now is not
+                ' m_data is replaced by it, so the structure held until now is not
                 ' flattened in place. It runs only after a non-empty (or optional) collection, so
                 ' data from sources and from CollectVolatileData_Custom are flattened alike.
-                If FlattenData Then m_VolatileData = m_VolatileData.ShallowDuplicate() : m_VolatileData.Flatten()
+                If FlattenData Then m_data = m_data.ShallowDuplicate() : m_data.Flatten()
                 Phase = GH_SolutionPhase.Computed
             End If
         End Sub
@@ -572,7 +615,7 @@ Namespace Grasshopper.Kernel
             End If
         End Sub
         Public Overrides Sub ClearData()
-            m_VolatileData.Clear()
+            m_data.Clear()
             MyBase.ClearData()
         End Sub
 #Region "Collect & Compute: Protected Overridables"
@@ -590,10 +633,10 @@ Namespace Grasshopper.Kernel
                 ' them.
                 If Not (P.Phase = GH_SolutionPhase.Collected OrElse P.Phase = GH_SolutionPhase.Computed) Then Continue For
                 ' Only an exact runtime type match is merged whole. That cast holds because the
-                ' same class has the same T, and VolatileData returns that m_VolatileData. Any
+                ' same class has the same T, and VolatileData returns that m_data. Any
                 ' other source is converted item by item.
                 If P.GetType.Equals(Me.GetType) Then
-                    m_VolatileData.MergeStructure(CType(P.VolatileData, Kernel.Data.GH_Structure(Of T)))
+                    m_data.MergeStructure(CType(P.VolatileData, Kernel.Data.GH_Structure(Of T)))
                 Else
                     For index As Integer = 0 To P.VolatileData.PathCount - 1
                         Dim path As Kernel.Data.GH_Path = P.VolatileData(index)
@@ -601,11 +644,11 @@ Namespace Grasshopper.Kernel
                         ' An empty branch still creates its path, so the tree keeps the same paths
                         ' as the source.
                         If branch.Count = 0 Then
-                            m_VolatileData.EnsurePath(path)
+                            m_data.EnsurePath(path)
                         Else
                             For Each Item As Types.IGH_Goo In branch
                                 If Item Is Nothing Then
-                                    m_VolatileData.Append(Nothing, path)
+                                    m_data.Append(Nothing, path)
                                 Else
                                     Dim casted As T = Cast_Object(Item)
                                     ' Items that fail conversion are dropped, not stored as
@@ -614,7 +657,7 @@ Namespace Grasshopper.Kernel
                                     If casted Is Nothing Then
                                         AddRuntimeMessage(GH_RuntimeMessageLevel.Error, String.Format("Data conversion failed from {0} to {1}", Item.TypeName, Me.TypeName))
                                     Else
-                                        m_VolatileData.Append(casted, path)
+                                        m_data.Append(casted, path)
                                     End If
                                 End If
                             Next
@@ -623,7 +666,7 @@ Namespace Grasshopper.Kernel
                 End If
             Next
 
-            m_VolatileData.TrimExcess()
+            m_data.TrimExcess()
         End Sub
         Protected Overridable Sub CollectVolatileData_Custom()
 

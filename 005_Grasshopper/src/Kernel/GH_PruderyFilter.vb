@@ -1,4 +1,4 @@
-Namespace Grasshopper.Kernel
+Namespace Grasshopper.GUI
   ''' <summary>
   ''' Unset is -1. The levels run from 0 to 4 in rising order.
   ''' </summary>

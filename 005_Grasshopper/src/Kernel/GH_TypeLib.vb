@@ -109,6 +109,7 @@ Namespace Grasshopper.Kernel
     Public t_gh_mesh As Type              = GetType(GH_Mesh)
     Public t_gh_meshface As Type          = GetType(GH_MeshFace)
     Public t_gh_pointcloud As Type        = GetType(GH_PointCloud)
+#If MODEL_CONTENT Then
     Public t_gh_hatch As Type             = GetType(GH_Hatch)
     Public t_gh_textdot As Type           = GetType(GH_TextDot)
     Public t_gh_clippingplane As Type     = GetType(GH_ClippingPlane)
@@ -123,12 +124,15 @@ Namespace Grasshopper.Kernel
     Public t_gh_centermark As Type        = GetType(GH_Centermark)
     Public t_gh_instancereference As Type = GetType(GH_InstanceReference)
     Public t_gh_detailview As Type        = GetType(GH_DetailView)
+#End If
     Public t_gh_light As Type             = GetType(GH_Light)
+#If MODEL_CONTENT Then
     ''' <summary>
     ''' ModelObject comes from Grasshopper.Rhinoceros.Model rather than Kernel.Types, which the
     ''' Imports do not cover, so its name is spelled out in full.
     ''' </summary>
     Public t_gh_modelobject As Type       = GetType(Grasshopper.Rhinoceros.Model.ModelObject)
+#End If
 
 
     ''' <summary>
@@ -169,6 +173,7 @@ Namespace Grasshopper.Kernel
     Public id_gh_mesh As Guid              = t_gh_mesh.GUID
     Public id_gh_meshface As Guid          = t_gh_meshface.GUID
     Public id_gh_pointcloud As Guid        = t_gh_pointcloud.GUID
+#If MODEL_CONTENT Then
     Public id_gh_hatch As Guid             = t_gh_hatch.GUID
     Public id_gh_clippingplane As Guid     = t_gh_clippingplane.GUID
     Public id_gh_textentity As Guid        = t_gh_textentity.GUID
@@ -182,8 +187,11 @@ Namespace Grasshopper.Kernel
     Public id_gh_centermark As Guid        = t_gh_centermark.GUID
     Public id_gh_instancereference As Guid = t_gh_instancereference.GUID
     Public id_gh_detailview As Guid        = t_gh_detailview.GUID
+#End If
     Public id_gh_light As Guid             = t_gh_light.GUID
+#If MODEL_CONTENT Then
     Public id_gh_modelobject As Guid       = t_gh_modelobject.GUID
+#End If
 #End Region
 
 #Region "ambiguous Rhino Common types"

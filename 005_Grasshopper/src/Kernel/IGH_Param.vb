@@ -67,7 +67,7 @@ Namespace Grasshopper.Kernel
 
     ReadOnly Property Type() As System.Type
 
-    ReadOnly Property Kind(Optional bForceRecompute As Boolean = False) As GH_ParamKind
+    ReadOnly Property Kind() As GH_ParamKind
 
     Property Access() As GH_ParamAccess
 

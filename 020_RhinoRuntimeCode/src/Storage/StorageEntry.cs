@@ -154,6 +154,15 @@ namespace Rhino.Runtime.Code.Storage
         {
             Title = title;
         }
+
+        /// <summary>
+        /// An entry for the location of a code, with its id, language and title.
+        /// </summary>
+        public StorageEntry(ICode code)
+            : this(code.LanguageSpec, code.Uri, code.Title)
+        {
+            Id = code.Id;
+        }
         #endregion
 
         #region methods

@@ -26,7 +26,7 @@ namespace Rhino.Runtime.Code.Storage
         /// <param name="schemes">
         /// The URI schemes supported by the storage site. At least one scheme is required.
         /// </param>
-        public StorageSite(string[] schemes)
+        public StorageSite(params string[] schemes)
         {
             // Only the array itself is checked; its entries are stored as given.
             if (schemes == null)

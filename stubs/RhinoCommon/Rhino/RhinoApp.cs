@@ -23,6 +23,17 @@ namespace Rhino
     public static string SchemeName => "Default";
     /// <summary>The stand-in host shows no main window.</summary>
     public static IntPtr MainWindowHandle() { return IntPtr.Zero; }
+    /// <summary>Raised when the user presses Esc (no key reaches the stand-in's console commands).</summary>
+    public static event EventHandler EscapeKeyPressed;
+    /// <summary>The id of the host program (the stand-in's own).</summary>
+    public static Guid CurrentRhinoId { get; } = new Guid("5b0b8c1e-3f7e-4d59-9a39-6f1d2c7b8a40");
+    /// <summary>The object a loaded plug-in, found by name, offers to others; null when there is no such plug-in.</summary>
+    public static object GetPlugInObject(string plugin)
+    {
+      foreach (var p in PlugIns.PlugIn.Loaded)
+        if (string.Equals(p.Name, plugin, StringComparison.OrdinalIgnoreCase)) return p.GetPlugInObject();
+      return null;
+    }
     public static void SetFocusToMainWindow() { }
     public static void RefreshScreen() { }
     static readonly int s_main_thread = System.Threading.Thread.CurrentThread.ManagedThreadId;
@@ -33,7 +44,8 @@ namespace Rhino
     /// <summary>Lets pending window messages run.</summary>
     public static void Wait() { System.Windows.Forms.Application.DoEvents(); }
     public static void Wait(int milliseconds) { System.Threading.Thread.Sleep(Math.Max(0, milliseconds)); System.Windows.Forms.Application.DoEvents(); }
-    public static int InCommand() { return 0; }
+    /// <summary>The number of commands running (nested ones count too).</summary>
+    public static int InCommand() { return Commands.Command.GetCommandStack().Length; }
     public static event EventHandler Idle;
     public static event EventHandler Closing;
     internal static void RaiseIdle() { Idle?.Invoke(null, EventArgs.Empty); }
@@ -66,6 +78,16 @@ namespace Rhino
     {
       WriteLine("The licence service refused to refresh the licence.");
       return false;
+    }
+
+    /// <summary>Types the characters on the command line; with the return they answer the running command's prompt, or run as a command line.</summary>
+    public static void SendKeystrokes(string characters, bool appendReturn)
+    {
+      Write(characters ?? string.Empty);
+      if (!appendReturn) return;
+      WriteLine();
+      if (InCommand() > 0) QueueItems(new[] { characters ?? string.Empty });
+      else RunScript(characters, false);
     }
 
     public static void SetCommandPrompt(string prompt) { if (!string.IsNullOrEmpty(prompt)) WriteLine(prompt); }

@@ -7,10 +7,11 @@ namespace Rhino
   {
     static readonly Dictionary<string, string> s_values = new Dictionary<string, string>();
 
-    static readonly PersistentSettings s_root = new PersistentSettings();
+    static readonly PersistentSettings s_root = PersistentSettings.RhinoAppSettings;
     public static PersistentSettings AddChild(string key) { return s_root.AddChild(key); }
     public static bool ContainsKey(string key) { return s_root.ContainsKey(key); }
     public static bool GetBool(string key, bool defaultValue) { return s_root.GetBool(key, defaultValue); }
+    public static bool TryGetBool(string key, out bool value) { return s_root.TryGetBool(key, out value); }
     public static void SetBool(string key, bool value) { s_root.SetBool(key, value); }
     public static int GetInteger(string key, int defaultValue) { return s_root.GetInteger(key, defaultValue); }
     public static void SetInteger(string key, int value) { s_root.SetInteger(key, value); }

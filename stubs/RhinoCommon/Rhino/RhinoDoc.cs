@@ -78,6 +78,8 @@ namespace Rhino
     public bool Export(string filePath) { return WriteFile(filePath, new FileIO.FileWriteOptions()); }
     public bool WriteFile(string path, FileIO.FileWriteOptions options) { return PlugIns.FileExportPlugIn.WriteDocument(this, path, options); }
     public UnitSystem ModelUnitSystem { get; set; } = UnitSystem.Millimeters;
+    /// <summary>Decimal places shown for model distances.</summary>
+    public int ModelDistanceDisplayPrecision { get; set; } = 3;
     string[] m_custom_unit_names = new string[2];
     double[] m_custom_meters = { 1.0, 1.0 };
     /// <summary>The custom unit of model (true) or page space: its name and size in meters.</summary>
@@ -130,6 +132,12 @@ namespace Rhino
         case UnitSystem.Feet: return "ft"; case UnitSystem.Yards: return "yd"; case UnitSystem.Miles: return "mi"; case UnitSystem.Decimeters: return "dm";
         default: return u.ToString().ToLowerInvariant();
       }
+    }
+    /// <summary>The current layer of the layer table.</summary>
+    public DocObjects.Layer ActiveLayer
+    {
+      get { return Layers.CurrentLayer; }
+      set { if (value != null) Layers.SetCurrentLayerIndex(value.Index, true); }
     }
     public DocObjects.EarthAnchorPoint EarthAnchorPoint { get; set; } = new DocObjects.EarthAnchorPoint();
     public string Notes { get; set; } = string.Empty;
@@ -185,6 +193,8 @@ namespace Rhino
 
     int m_undo_serial;
     public uint BeginUndoRecord(string description) { m_undo_open++; return (uint)(++m_undo_serial); }
+    /// <summary>The stand-in keeps no undo records, so there are none to clear.</summary>
+    public void ClearUndoRecords(bool purgeDeletedObjects) { }
     public bool EndUndoRecord(uint undoRecordSerialNumber) { if (undoRecordSerialNumber == 0) return false; if (m_undo_open > 0) m_undo_open--; return true; }
 
     public static event System.EventHandler<DocObjects.Tables.LayerTableEventArgs> LayerTableEvent;

@@ -25,6 +25,21 @@ namespace Rhino
       if (double.IsNegativeInfinity(x)) return double.IsNegativeInfinity(y);
       return Math.Abs(x - y) < epsilon;
     }
+    /// <summary>Continues a CRC-32 checksum over the bytes.</summary>
+    public static uint CRC32(uint currentRemainder, byte[] buffer)
+    {
+      uint crc = ~currentRemainder;
+      if (buffer != null)
+        foreach (var b in buffer)
+        {
+          crc ^= b;
+          for (int k = 0; k < 8; k++) crc = (crc & 1) != 0 ? (crc >> 1) ^ 0xEDB88320u : crc >> 1;
+        }
+      return ~crc;
+    }
+    public static uint CRC32(uint currentRemainder, double value) { return CRC32(currentRemainder, BitConverter.GetBytes(value)); }
+    public static uint CRC32(uint currentRemainder, int value) { return CRC32(currentRemainder, BitConverter.GetBytes(value)); }
+
     public static double Clamp(double value, double bound1, double bound2)
     {
       double min = Math.Min(bound1, bound2), max = Math.Max(bound1, bound2);

@@ -14,7 +14,7 @@ using Rhino.UI.Forms;
 namespace Commands.Commands.Developer
 {
     [CommandStyle(Style.Hidden)]
-    public class ConvertTextToBlockAttribute : Command
+    public class ConvertTextToBlockAttribute : Rhino.Commands.Command
     {
         public override string EnglishName => "ConvertTextToBlockAttribute";
 

@@ -12,7 +12,7 @@ namespace Commands.Commands.Developer
     /// Hidden command, so it stays out of autocomplete and must be typed in full.
     /// </summary>
     [CommandStyle(Style.Hidden)]
-    public class OpenColorPalette : Command
+    public class OpenColorPalette : Rhino.Commands.Command
     {
         public static OpenColorPalette Instance { get; private set; }
         public OpenColorPalette()

@@ -47,7 +47,7 @@ namespace Commands.Commands.Developer
 
     public Result GetPoints(out Point3dList points)
     {
-      var rc = Result.Failure;
+      var rc = Rhino.Commands.Result.Failure;
       // Skips the redraw on exit, so the caller redraws once after adding all the points.
       EnableNoRedrawOnExit(true);
       SetCommandPrompt(Localization.LocalizeString("Location of point object", 147));
@@ -58,7 +58,7 @@ namespace Commands.Commands.Developer
         {
           // After at least one point, Enter or any other non-point result ends input with Success,
           // so points already picked are kept.
-          if (rc == Result.Success)
+          if (rc == Rhino.Commands.Result.Success)
             break;
 
           // Ending before any point was picked returns the get's own result, such as Cancel.
@@ -69,7 +69,7 @@ namespace Commands.Commands.Developer
         SetCommandPrompt(Localization.LocalizeString("Location of point object. Press Enter when done", 148));
         // Enter is allowed only after the first point, so an empty list cannot be accepted.
         AcceptNothing(true);
-        rc = Result.Success;
+        rc = Rhino.Commands.Result.Success;
       }
       points = m_points;
       return rc;

@@ -13,7 +13,7 @@ namespace Commands.Commands.Developer
   /// below run from it.
   /// </summary>
   [CommandStyle(Style.Hidden)]
-  public class RenderWindowCustomUiCommand : Command
+  public class RenderWindowCustomUiCommand : Rhino.Commands.Command
   {
     /// <summary>
     /// Set by the constructor, so it refers to the most recently constructed instance.

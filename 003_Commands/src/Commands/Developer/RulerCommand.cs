@@ -10,7 +10,7 @@ using Commands.ViewModels;
 namespace Commands.Commands.Developer
 {
 	[CommandStyle(Style.Hidden)]
-	public class RulerCommand : Command
+	public class RulerCommand : Rhino.Commands.Command
 	{
 		public RulerCommand()
 		{

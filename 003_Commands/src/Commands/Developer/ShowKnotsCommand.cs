@@ -18,7 +18,6 @@ using Color = System.Drawing.Color;
 using Command = Rhino.Commands.Command;
 using Control = Eto.Forms.Control;
 using Panel = Eto.Forms.Panel;
-using RhinoAppSettings = Rhino.PersistentSettings.RhinoAppSettings;
 
 namespace Commands.Commands.Developer
 {

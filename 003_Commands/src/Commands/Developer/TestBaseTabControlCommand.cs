@@ -11,7 +11,7 @@ using Rhino.UI.Internal.TabPanels.Controls;
 namespace Commands.Commands.Developer
 {
   [CommandStyle(Style.ScriptRunner)]
-  public class TestBaseTabControlCommand : Command
+  public class TestBaseTabControlCommand : Rhino.Commands.Command
   {
     public override string EnglishName => "TestBaseTabControl";
 

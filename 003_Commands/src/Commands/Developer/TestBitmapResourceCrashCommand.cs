@@ -12,7 +12,7 @@ using Rhino.Display;
 namespace Commands.Commands.Developer
 {
 	[CommandStyle(Style.Hidden)]
-	public class TestBitmapResourceCrashCommand : Command
+	public class TestBitmapResourceCrashCommand : Rhino.Commands.Command
 	{
 		[DllImport("User32", EntryPoint = "GetGuiResources")]
 		public static extern int GetGuiResources(IntPtr hProcess, int uiFlags);

@@ -7,7 +7,7 @@ using Rhino.Display;
 using Rhino.Geometry;
 using Rhino.Input;
 using Rhino.Input.Custom;
-using Rhino.PersistentSettings;
+using static Rhino.PersistentSettings;
 using Rhino.Render;
 using Rhino.UI;
 using Color = System.Drawing.Color;

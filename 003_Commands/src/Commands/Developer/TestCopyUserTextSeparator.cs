@@ -1,6 +1,5 @@
 using Rhino;
 using Rhino.Commands;
-using static Rhino.PersistentSettings;
 using Rhino.UI;
 using Rhino.Input.Custom;
 

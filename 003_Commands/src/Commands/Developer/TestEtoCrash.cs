@@ -10,7 +10,7 @@ using Eto.Drawing;
 namespace Commands.Commands.Developer
 {
   [CommandStyle(Style.ScriptRunner)]
-  public class TestEtoCrash : Command
+  public class TestEtoCrash : Rhino.Commands.Command
   {
     public override string EnglishName => "TestEtoCrash";
 

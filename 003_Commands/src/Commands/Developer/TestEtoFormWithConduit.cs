@@ -6,7 +6,7 @@ using Rhino.Geometry;
 namespace Commands.Commands.Developer
 {
   [CommandStyle(Style.ScriptRunner)]
-  public class TestEtoFormWithConduit : Command
+  public class TestEtoFormWithConduit : Rhino.Commands.Command
   {
     public override string EnglishName => "TestEtoFormWithConduit";
 

@@ -7,7 +7,7 @@ using Rhino.UI.Runtime.EtoStyles;
 namespace Commands.Commands.Developer
 {
 	[CommandStyle(Style.Hidden)]
-	public class TestEtoStyleFeatures : Command
+	public class TestEtoStyleFeatures : Rhino.Commands.Command
 	{
 		// <style class="command">Command to test EtoStyleFeatures.</style>
 		public override string EnglishName => "TestEtoStyleFeatures";

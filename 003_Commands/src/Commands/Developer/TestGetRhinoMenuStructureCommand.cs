@@ -10,7 +10,7 @@ using Rhino.UI.Internal.TabPanels;
 namespace Commands.Commands.Developer
 {
   [CommandStyle(Style.ScriptRunner)]
-  public class TestGetRhinoMenuStructureCommand : Command
+  public class TestGetRhinoMenuStructureCommand : Rhino.Commands.Command
   {
     public override string EnglishName => "TestGetRhinoMenuStructure";
 

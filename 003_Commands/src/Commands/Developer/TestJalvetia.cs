@@ -15,7 +15,7 @@ using Rhino.UI.Forms;
 namespace Commands.Commands.Developer
 {
   [CommandStyle(Style.Hidden)]
-  public class TestJalvetia : Command
+  public class TestJalvetia : Rhino.Commands.Command
   {
     public override string EnglishName
     {

@@ -6,7 +6,7 @@ using Rhino.UI.DialogPanels;
 namespace Commands.Commands.Developer
 {
   [CommandStyle(Style.Hidden)]
-  public class TestMeshDialog : Command
+  public class TestMeshDialog : Rhino.Commands.Command
   {
     public override string EnglishName => "TestMeshDialog";
 

@@ -13,7 +13,7 @@ using Rhino.DocObjects;
 namespace Commands.Commands.Developer
 {
   [CommandStyle(Style.ScriptRunner)]
-  public class TestPreviewRendered : Command
+  public class TestPreviewRendered : Rhino.Commands.Command
   {
     public override string EnglishName => "TestPreviewRendered";
 

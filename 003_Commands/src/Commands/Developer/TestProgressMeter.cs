@@ -11,7 +11,7 @@ using Rhino.UI;
 namespace Commands.Commands.Developer
 {
 	[CommandStyle(Style.Hidden)]
-	public class TestProgressMeter : Command
+	public class TestProgressMeter : Rhino.Commands.Command
 	{
 		public override string EnglishName { get { return "TestProgressMeter"; } }
 

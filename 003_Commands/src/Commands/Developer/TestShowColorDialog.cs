@@ -3,7 +3,7 @@ using Rhino.Commands;
 using Rhino.Display;
 using Rhino.UI;
 using Rhino.UI.Controls;
-using Rhino.UI.Dialogs;
+using static Rhino.UI.Dialogs;
 using Rhino.UI.Forms;
 
 namespace Commands.Commands.Developer

@@ -10,7 +10,6 @@ using Rhino.FileIO;
 using Rhino.Geometry;
 using Rhino.Input;
 using Rhino.Input.Custom;
-using Rhino.PersistentSettings;
 using Rhino.Resources;
 using Rhino.Resources.Assets.Rhino.Eto;
 using Rhino.UI;
@@ -23,7 +22,7 @@ namespace Commands.Commands.Developer
     /// Hidden from command-name autocomplete; the command still runs when its exact name is typed.
     /// </summary>
     [CommandStyle(Style.Hidden)]
-    public class TestShowKnotsCommand : Command
+    public class TestShowKnotsCommand : Rhino.Commands.Command
     {
         /// <summary>
         /// Static, so one panel and one conduit exist at a time across all runs of the command;

@@ -12,7 +12,7 @@ using Rhino.Input;
 namespace Commands.Commands.Developer
 {
 	[CommandStyle(Style.Hidden)]
-	public class TestShowTextboxAtPointCommand : Command
+	public class TestShowTextboxAtPointCommand : Rhino.Commands.Command
 	{
 		public override string EnglishName => "TestShowTextboxAtPoint";
 

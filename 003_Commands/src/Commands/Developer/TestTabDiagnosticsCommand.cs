@@ -20,7 +20,7 @@ namespace Commands.Commands.Developer
     /// </summary>
     protected override Result RunCommand(RhinoDoc doc, RunMode mode)
     {
-      var font = Font.InstalledFonts().FirstOrDefault(f => f.FamilyName == "Arial" && f.FaceName == "Regular");
+      var font = Rhino.DocObjects.Font.InstalledFonts().FirstOrDefault(f => f.FamilyName == "Arial" && f.FaceName == "Regular");
       if (font == null)
       {
         RhinoApp.WriteLine("Arial Regular not found");

@@ -8,7 +8,7 @@ using Rhino.Geometry;
 using Rhino.Input;
 using Rhino.UI;
 using Rhino.UI.Annotations;
-using Rhino.PersistentSettings;
+using static Rhino.PersistentSettings;
 
 namespace Commands.Commands.Developer
 {

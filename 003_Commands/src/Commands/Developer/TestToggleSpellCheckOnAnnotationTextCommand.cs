@@ -1,6 +1,5 @@
 using Rhino;
 using Rhino.Commands;
-using Rhino.PersistentSettings;
 
 namespace Commands.Commands.Developer
 {

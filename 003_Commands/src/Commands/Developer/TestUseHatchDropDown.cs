@@ -1,3 +1,4 @@
+using Rhino;
 using Rhino.Commands;
 using Rhino.UI;
 using Rhino.Input.Custom;

@@ -9,7 +9,7 @@ using Rhino.UI.Forms;
 namespace Commands.Commands.Developer
 {
 	[CommandStyle(Style.Hidden)]
-	public class TextAreaCommand : Command
+	public class TextAreaCommand : Rhino.Commands.Command
 	{
 		public TextAreaCommand()
 		{

@@ -1,4 +1,4 @@
-using Rhino.PersistentSettings;
+using static Rhino.PersistentSettings;
 using Rhino.UI;
 using Eto.Forms;
 using Eto.Drawing;

@@ -252,7 +252,7 @@ namespace Commands.Commands.GeometricTolerance
       plane = new Plane(Plane.WorldXY);
       Get();
       var rc = CommandResult();
-      if (rc == Result.Success)
+      if (rc == Rhino.Commands.Result.Success)
       {
         // Calculate the text rotation about the users plane normal
         Transform rot = Transform.Rotation(

@@ -3,6 +3,17 @@ using System.Collections.Generic;
 
 namespace Commands.Commands.ImportExportSettings
 {
+  /// <summary>
+  /// A step applied to a copied settings file once it is at its destination; Resolve returns
+  /// whether that step succeeded.
+  /// </summary>
+  public interface ICopyInstruction
+  {
+    /// <summary>The file the step copies.</summary>
+    public string Path { get; }
+    public bool Resolve(string dest);
+  }
+
   public record struct ExternalFileCopy(string Path) : ICopyInstruction
   {
     public readonly bool Resolve(string _)

@@ -17,7 +17,7 @@ namespace Commands.Commands.TestCommands
   /// command line when scripted.
   /// </summary>
   [CommandStyle(Style.Hidden)]
-  public class EditOptionsCommand : Command
+  public class EditOptionsCommand : Rhino.Commands.Command
   {
     public EditOptionsCommand()
     {

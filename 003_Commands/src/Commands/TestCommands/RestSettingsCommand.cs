@@ -10,7 +10,7 @@ namespace Commands.Commands.TestCommands
   /// Hidden command that resets stored settings; both choices need a restart to take effect.
   /// </summary>
   [CommandStyle(Style.Hidden)]
-  public class RestSettingsCommand : Command
+  public class RestSettingsCommand : Rhino.Commands.Command
   {
     public override string EnglishName => "TestResetSettings";
 

@@ -15,8 +15,8 @@ namespace Commands.Commands.TestCommands
   /// Hidden command that opens a window of buttons, each raising a different kind of managed or
   /// native failure to test crash and exception handling.
   /// </summary>
-  [CommandStyle(Style.Hidden)]
-  public class TestDotNetCrash : Command
+  [CommandStyle(Rhino.Commands.Style.Hidden)]
+  public class TestDotNetCrash : Rhino.Commands.Command
   {
     public override string EnglishName => "TestDotNetCrash";
 

@@ -10,7 +10,7 @@ namespace Commands.Commands.TestCommands
   /// Hidden, so it does not appear in command lists.
   /// </summary>
   [CommandStyle(Style.Hidden | Style.Transparent)]
-  public class TestEtoExtendedRichTextArea : Command
+  public class TestEtoExtendedRichTextArea : Rhino.Commands.Command
 
 {
   public override string EnglishName => "TestEtoExtendedRichTextArea";

@@ -20,7 +20,7 @@ namespace Commands.Commands.TestCommands
 {
   // We use the CommandStyle so that the command is hidden.
   [CommandStyle(Style.Hidden)]
-  public class TestExampleEto : Command
+  public class TestExampleEto : Rhino.Commands.Command
   {
     public override string EnglishName => "TestExampleEto";
 

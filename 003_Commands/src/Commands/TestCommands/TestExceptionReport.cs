@@ -10,7 +10,7 @@ namespace Commands.Commands.TestCommands
   /// Each run adds or removes a handler that shows reported exceptions in a message box.
   /// </summary>
   [CommandStyle(Style.Hidden)]
-  public class TestExceptionReport : Command
+  public class TestExceptionReport : Rhino.Commands.Command
   {
     private bool _enabled;
 

@@ -20,7 +20,7 @@ using Rhino.UI.OpenNurbsIO;
 namespace Commands.Commands.TestCommands
 {
   [CommandStyle(Style.ScriptRunner)]
-  public class TestPrintDialog : Command
+  public class TestPrintDialog : Rhino.Commands.Command
   {
     static TestPrintDialog _instance;
     public TestPrintDialog()

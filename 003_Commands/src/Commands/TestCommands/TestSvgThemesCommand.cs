@@ -11,7 +11,7 @@ using System.Linq;
 namespace Commands.Commands.TestCommands
 {
     [CommandStyle(Style.Hidden)]
-    public class TestSvgThemesCommand : Command
+    public class TestSvgThemesCommand : Rhino.Commands.Command
     {
         /// <summary>
         /// Strips the suffix, e.g. "TestSvgThemesCommand" becomes "TestSvgThemes".

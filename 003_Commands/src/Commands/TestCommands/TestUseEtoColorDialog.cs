@@ -10,8 +10,8 @@ using Rhino.Runtime;
 
 namespace Commands.Commands.TestCommands
 {
-  [CommandStyle(Style.Hidden)]
-  public class TestUseEtoColorDialog : Command
+  [CommandStyle(Rhino.Commands.Style.Hidden)]
+  public class TestUseEtoColorDialog : Rhino.Commands.Command
   {
     public override string EnglishName
     {

@@ -642,16 +642,16 @@ Namespace Grasshopper.GUI.Canvas
 
                         Select Case e.KeyCode
                             Case Keys.Up
-                                Document.TranslateObjects(New Size(0, -key_val), True)
+                                NudgeSelection(New Size(0, -key_val))
                                 Regen()
                             Case Keys.Down
-                                Document.TranslateObjects(New Size(0, key_val), True)
+                                NudgeSelection(New Size(0, key_val))
                                 Regen()
                             Case Keys.Left
-                                Document.TranslateObjects(New Size(-key_val, 0), True)
+                                NudgeSelection(New Size(-key_val, 0))
                                 Regen()
                             Case Keys.Right
-                                Document.TranslateObjects(New Size(key_val, 0), True)
+                                NudgeSelection(New Size(key_val, 0))
                                 Regen()
                             Case Else
                                 'Do nothing!
@@ -662,6 +662,15 @@ Namespace Grasshopper.GUI.Canvas
             Catch ex As Exception
                 ASSERT(New Guid("{B060A308-E70E-4211-BC80-3C1789408CD9}"), "An error occured during GH_Canvas::KeyDown()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
             End Try
+        End Sub
+
+        ''' <summary>Moves the selected objects by an offset in canvas units.</summary>
+        Private Sub NudgeSelection(ByVal offset As Size)
+            For Each obj As IGH_DocumentObject In Document.SelectedObjects()
+                obj.Attributes.Pivot = PointF.Add(obj.Attributes.Pivot, offset)
+                obj.Attributes.ExpireLayout()
+            Next
+            Document.Modified()
         End Sub
 
         Private Function KeyDown_Interaction(ByVal e As KeyEventArgs) As Boolean

@@ -958,6 +958,7 @@ Namespace Grasshopper.Kernel
     Sub ClearRuntimeMessages()
     Sub AddRuntimeMessage(ByVal Type As GH_RuntimeMessageLevel, ByVal Message As String)
     Function RuntimeMessages(ByVal level As GH_RuntimeMessageLevel) As IList(Of String)
+    Property Locked() As Boolean
   End Interface 'IGH_ActiveObject
 
 #Region " Attributes "
@@ -1175,7 +1176,7 @@ Namespace Grasshopper.Kernel
     Function GetRenderFlags(ByVal context As GH_RenderContext) As GH_RenderFlags
     Function GetRenderHash() As Integer
     Sub Render(ByVal pipeline As GH_RenderPipeline)
-    ReadOnly Property DisplayItems As IEnumerable(Of GH_CustomPreviewItem)
+    ReadOnly Property DisplayItems As IEnumerable(Of Components.GH_CustomPreviewItem)
     Property IncludeInRender() As Boolean
     Sub AppendCustomGeometry(args As GH_RenderArgs)
   End Interface 'IGH_CustomPreviewObject

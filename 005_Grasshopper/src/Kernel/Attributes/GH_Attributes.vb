@@ -133,6 +133,13 @@ Namespace Grasshopper.Kernel.Attributes
       End Get
     End Property
 
+    ''' <summary>Whether runtime messages of the owner may be drawn as a balloon above these attributes.</summary>
+    Public Overridable ReadOnly Property AllowMessageBalloon As Boolean
+      Get
+        Return True
+      End Get
+    End Property
+
     Public Overridable ReadOnly Property HasInputGrip As Boolean Implements IGH_Attributes.HasInputGrip
       Get
         Return True

@@ -385,6 +385,29 @@ Namespace Grasshopper.Kernel.Components
 
 #End Region
 
+#Region " Render Pipeline "
+    Private Function GetRenderFlags(context As GH_RenderContext) As GH_RenderFlags Implements IGH_CustomPreviewObject.GetRenderFlags
+      If _items Is Nothing OrElse _items.Count = 0 Then Return GH_RenderFlags.Empty
+      If Hidden OrElse Locked Then Return GH_RenderFlags.Hidden
+      Return GH_RenderFlags.None
+    End Function
+
+    ''' <summary>Changes whenever a solution produced a new set of items.</summary>
+    Private Function GetRenderHash() As Integer Implements IGH_CustomPreviewObject.GetRenderHash
+      If _items Is Nothing Then Return 0
+      Return Runtime.CompilerServices.RuntimeHelpers.GetHashCode(_items) Xor _items.Count
+    End Function
+
+    ''' <summary>Sends the mesh items with their render materials down the pipeline.</summary>
+    Private Sub Render(pipeline As GH_RenderPipeline) Implements IGH_CustomPreviewObject.Render
+      If _items Is Nothing Then Return
+      For Each item In _items
+        Dim mesh = TryCast(item.Geometry, GH_Mesh)
+        If mesh IsNot Nothing AndAlso mesh.Value IsNot Nothing Then pipeline.RenderMesh(mesh.Value, item.RenderMaterial)
+      Next
+    End Sub
+#End Region
+
 #Region " Document Exporting "
     Public Overrides ReadOnly Property IsBakeCapable As Boolean
       Get

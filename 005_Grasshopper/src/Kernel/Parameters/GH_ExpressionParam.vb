@@ -15,6 +15,20 @@ Namespace Grasshopper.Kernel
     Inherits GH_PersistentParam(Of T)
     Implements IGH_ExpressionParameter
 
+    ''' <summary>
+    ''' What happens to collected values outside the allowed range: nothing, a warning, an error,
+    ''' or (from Cull on) the value is removed, clamped, wrapped or mirrored into the range.
+    ''' </summary>
+    Public Enum Validator As Integer
+      None = 0
+      Warning = 1
+      [Error] = 2
+      Cull = 3
+      Clamp = 4
+      Wrap = 5
+      Mirror = 6
+    End Enum
+
     Private m_expression As String
 
 #Region "constructors"

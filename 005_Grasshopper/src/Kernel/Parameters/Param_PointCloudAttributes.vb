@@ -59,13 +59,13 @@ Namespace Grasshopper.Kernel.Parameters
       Next
     End Sub
 
-    Public ReadOnly Property GumballCount As Integer
+    Public ReadOnly Property GumballCount As Integer Implements IGH_GumballAwareAttributes.GumballCount
       Get
         Return m_gumballs.Count
       End Get
     End Property
 
-    Public Sub HideAllGumballs()
+    Public Sub HideAllGumballs() Implements IGH_GumballAwareAttributes.HideAllGumballs
       Dim doc As GH_Document = If(m_handler IsNot Nothing, m_handler.Document, Nothing)
       ' The handler is removed here because ShowAllGumballs adds it again after every rebuild.
       If (doc IsNot Nothing) Then RemoveHandler doc.EnabledChanged, AddressOf DocumentEnabledChanged
@@ -96,7 +96,7 @@ Namespace Grasshopper.Kernel.Parameters
     Private ReadOnly m_conduits As New List(Of GumballDisplayConduit)
     Private m_handler As MouseHandler
 
-    Public Sub ShowAllGumballs()
+    Public Sub ShowAllGumballs() Implements IGH_GumballAwareAttributes.ShowAllGumballs
       ' Hiding first makes repeated calls rebuild the set instead of adding duplicates.
       HideAllGumballs()
       Dim doc As GH_Document = Owner.OnPingDocument

@@ -165,7 +165,7 @@ namespace Rhino.Runtime.Code.Languages.Python
           "import sys\n" +
           "class __ContextStream:\n" +
           "    def __init__(self, context): self.context = context\n" +
-          "    def write(self, text): self.context.Write(str(text))\n" +
+          "    def write(self, text): self.context.TryWrite(str(text))\n" +
           "    def flush(self): pass\n" +
           "sys.__rhinocode_stdout__ = sys.stdout\n" +
           "sys.stdout = __ContextStream(__context__)\n");

@@ -22,5 +22,6 @@ namespace Rhino.ApplicationSettings
     public static System.Drawing.Color LockedObjectColor { get; set; } = System.Drawing.Color.FromArgb(105, 105, 105);
     public static System.Drawing.Color SelectedObjectColor { get; set; } = System.Drawing.Color.Yellow;
     public static System.Drawing.Color FeedbackColor { get; set; } = System.Drawing.Color.Black;
+    public static System.Drawing.Color TrackingColor { get; set; } = System.Drawing.Color.White;
   }
 }

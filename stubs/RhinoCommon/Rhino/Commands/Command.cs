@@ -65,6 +65,8 @@ namespace Rhino.Commands
     public static event EventHandler<CommandEventArgs> EndCommand;
     public static event EventHandler<UndoRedoEventArgs> UndoRedo;
     /// <summary>The URL of the command's help page.</summary>
-    public virtual string CommandContextHelpUrl => null;
+    protected virtual string CommandContextHelpUrl => null;
+    /// <summary>Shows the help page of the command with the id.</summary>
+    public static void DisplayHelp(Guid commandId) { UI.RhinoHelp.Show("command:" + commandId.ToString("D")); }
   }
 }

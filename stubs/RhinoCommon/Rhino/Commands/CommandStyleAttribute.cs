@@ -6,7 +6,7 @@ namespace Rhino.Commands
   [AttributeUsage(AttributeTargets.Class)]
   public sealed class CommandStyleAttribute : Attribute
   {
-    public CommandStyleAttribute(Style styles) { Styles = styles; }
+    public CommandStyleAttribute(Style style) { Styles = style; }
     public Style Styles { get; }
   }
 }

@@ -11,6 +11,9 @@ namespace Rhino.Commands
     ScriptRunner = 2,
     Transparent = 4,
     DoNotRepeat = 8,
-    NotUndoable = 16
+    NotUndoable = 16,
+    Scriptable = 32,
+    TestCommand = 64,
+    Command = 128
   }
 }

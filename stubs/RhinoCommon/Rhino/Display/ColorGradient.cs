@@ -15,6 +15,7 @@ namespace Rhino.Display
     public Geometry.Point3d StartPoint { get; set; }
     public Geometry.Point3d EndPoint { get; set; }
     public double Repeat { get; set; }
+    public bool IsValid => m_stops.Count >= 2 && !StartPoint.Equals(EndPoint);
     public ColorStop[] GetColorStops() { return m_stops.ToArray(); }
     public void SetColorStops(IEnumerable<ColorStop> stops) { m_stops = stops?.OrderBy(s => s.Position).ToList() ?? new List<ColorStop>(); }
     /// <summary>The colour at the normalized position, interpolated between the stops.</summary>

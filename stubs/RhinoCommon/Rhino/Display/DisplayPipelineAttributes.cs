@@ -11,7 +11,7 @@ namespace Rhino.Display
     public bool ShadingEnabled { get; set; }
     public int PointRadius { get; set; } = 3;
     public int CurveThickness { get; set; } = 1;
-    public enum CurveThicknessUse { ObjectWidth = 0, PreDefined = 1, UserDefined = 2 }
+    public enum CurveThicknessUse { ObjectWidth = 0, PreDefined = 1, UserDefined = 2, ForceOff = 3 }
     public sealed class ViewDisplayAttributes
     {
       public bool DrawGrid { get; set; } = true;

@@ -19,6 +19,8 @@ namespace Rhino.Display
     public System.Drawing.Rectangle ClientRectangle => new System.Drawing.Rectangle(0, 0, MainViewport.Size.Width, MainViewport.Size.Height);
     public System.Drawing.Rectangle ScreenRectangle => ClientRectangle;
     public void Redraw() { }
+    /// <summary>A short message over the view: here it goes to the command line.</summary>
+    public void ShowToast(string message) { RhinoApp.WriteLine(message); }
     /// <summary>Closes the view: it leaves its document's view table.</summary>
     public bool Close() { return Document != null && Document.Views.Remove(this); }
     public static event EventHandler<ViewEventArgs> Create;

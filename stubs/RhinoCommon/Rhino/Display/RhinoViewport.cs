@@ -56,6 +56,11 @@ namespace Rhino.Display
     public Plane GetFrustumNearPlane() { return new Plane(CameraLocation, CameraDirection); }
     public bool GetFrustumNearPlane(out Plane plane) { plane = Snapshot().FrustumNearPlane; return plane.IsValid; }
     public bool GetFrustumFarPlane(out Plane plane) { plane = Snapshot().FrustumFarPlane; return plane.IsValid; }
+    /// <summary>The point's position in the view window (pixels).</summary>
+    public Point2d WorldToClient(Point3d worldPoint) { var p = GetTransform(DocObjects.CoordinateSystem.World, DocObjects.CoordinateSystem.Screen) * worldPoint; return new Point2d(p.X, p.Y); }
+    /// <summary>A view-window point on the screen: the stand-in's windows sit at the screen's origin.</summary>
+    public Point2d ClientToScreen(Point2d clientPoint) { var r = ParentView?.ScreenRectangle ?? System.Drawing.Rectangle.Empty; return new Point2d(clientPoint.X + r.X, clientPoint.Y + r.Y); }
+    public System.Drawing.Point ClientToScreen(System.Drawing.Point clientPoint) { var r = ParentView?.ScreenRectangle ?? System.Drawing.Rectangle.Empty; return new System.Drawing.Point(clientPoint.X + r.X, clientPoint.Y + r.Y); }
     public Transform GetTransform(DocObjects.CoordinateSystem sourceSystem, DocObjects.CoordinateSystem destinationSystem) { return Snapshot().GetXform(sourceSystem, destinationSystem); }
 
     double[] m_frustum; // left, right, bottom, top, near, far; null until a projection is set

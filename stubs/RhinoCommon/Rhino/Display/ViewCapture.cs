@@ -15,6 +15,8 @@ namespace Rhino.Display
   {
     const string SvgNamespace = "http://www.w3.org/2000/svg";
 
+    /// <summary>Views draw nothing here, so there is no picture.</summary>
+    public static System.Drawing.Bitmap CaptureToBitmap(ViewCaptureSettings settings) { return null; }
     public static XmlDocument CaptureToSvg(ViewCaptureSettings settings)
     {
       if (settings == null || settings.Document == null) return null;

@@ -24,6 +24,9 @@ namespace Rhino.Display
     public bool DrawAxis { get; set; } = true;
     public bool DrawSelectedObjectsOnly { get; set; }
     public bool RasterMode { get; set; }
+    public bool DrawMargins { get; set; }
+    public bool DrawClippingPlanes { get; set; }
+    public bool ApplyDisplayModeThicknessScales { get; set; }
 
     /// <summary>The page size in dots.</summary>
     public Size MediaSize { get; private set; }

@@ -4,5 +4,6 @@ namespace Rhino.DocObjects
   public class AnnotationObjectBase : RhinoObject
   {
     internal AnnotationObjectBase() { }
+    public Geometry.AnnotationBase AnnotationGeometry => Geometry as Geometry.AnnotationBase;
   }
 }

@@ -164,6 +164,16 @@ namespace Rhino.DocObjects
     public void ClearFieldOverride(Field field) { m_overrides.Remove(field); }
     public void ClearAllFieldOverrides() { m_overrides.Clear(); }
     public bool HasFieldOverrides => m_overrides.Count > 0;
+    /// <summary>Marks as overridden every field whose value differs from the other style's.</summary>
+    internal void MarkDifferencesFrom(DimensionStyle other)
+    {
+      if (other == null) return;
+      foreach (var kv in m_values)
+      {
+        other.m_values.TryGetValue(kv.Key, out var v);
+        if (!Equals(kv.Value, v)) m_overrides.Add(kv.Key);
+      }
+    }
     internal void CopyField(DimensionStyle source, Field field)
     {
       if (source.m_values.TryGetValue(field, out var v)) m_values[field] = v; else m_values.Remove(field);

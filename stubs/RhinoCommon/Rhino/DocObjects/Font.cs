@@ -71,6 +71,15 @@ namespace Rhino.DocObjects
     /// <summary>The name the font is asked for by (its LOGFONT face name).</summary>
     public string LogfontName => FamilyName;
 
+    /// <summary>The installed font of the family (quartet) with the given bold and italic face, or null.</summary>
+    public static Font FromQuartetProperties(string quartetName, bool bold, bool italic)
+    {
+      var font = new Font(quartetName, bold ? FontWeight.Bold : FontWeight.Normal, italic ? FontStyle.Italic : FontStyle.Upright, false, false);
+      return font.IsInstalled ? font : null;
+    }
+    /// <summary>True for the host's geometric tolerance (feature control frame) symbol font.</summary>
+    public bool IsGeometricToleranceFont => string.Equals(FamilyName, "Y14.5-2018", StringComparison.OrdinalIgnoreCase);
+
     public bool IsInstalled
     {
       get

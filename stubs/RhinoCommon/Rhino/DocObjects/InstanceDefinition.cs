@@ -20,7 +20,7 @@ namespace Rhino.DocObjects
     public bool IsLinkedType => UpdateType == InstanceDefinitionUpdateType.Linked || UpdateType == InstanceDefinitionUpdateType.LinkedAndEmbedded;
     public bool IsTenuous => false;
     public bool SkipNestedLinkedDefinitions { get; set; }
-    public UnitSystem UnitSystem { get; internal set; } = UnitSystem.None;
+    public UnitSystem UnitSystem { get; set; } = UnitSystem.None;
     public DateTime ModifyTime { get; internal set; } = DateTime.Now;
 
     public InstanceDefinitionArchiveFileStatus ArchiveFileStatus

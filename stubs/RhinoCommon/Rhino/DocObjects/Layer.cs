@@ -69,6 +69,23 @@ namespace Rhino.DocObjects
       while (rootLevelParent && parent != null && parent.ParentLayerId != Guid.Empty) parent = Document.Layers.FindId(parent.ParentLayerId);
       return parent;
     }
+    // Which clipping planes clip the object: all (no list), none (an empty inclusion list), or the listed ones (or all but them).
+    System.Guid[] m_clip_ids;
+    bool m_clip_is_exclusion;
+    public void SetClipParticipationForAll() { m_clip_ids = null; m_clip_is_exclusion = false; }
+    public void SetClipParticipationForNone() { m_clip_ids = new System.Guid[0]; m_clip_is_exclusion = false; }
+    public void SetClipParticipationList(System.Collections.Generic.IEnumerable<System.Guid> clippingPlaneIds) { SetClipParticipationList(clippingPlaneIds, false); }
+    public void SetClipParticipationList(System.Collections.Generic.IEnumerable<System.Guid> clippingPlaneIds, bool isExclusionList)
+    {
+      m_clip_ids = clippingPlaneIds == null ? null : System.Linq.Enumerable.ToArray(System.Linq.Enumerable.Distinct(clippingPlaneIds));
+      m_clip_is_exclusion = m_clip_ids != null && isExclusionList;
+    }
+    /// <summary>The listed clipping planes; null when all clip the object.</summary>
+    public System.Guid[] ClipParticipationList(out bool isExclusionList)
+    {
+      isExclusionList = m_clip_is_exclusion;
+      return m_clip_ids == null ? null : (System.Guid[])m_clip_ids.Clone();
+    }
     public override string ToString() { return FullPath; }
   }
 }

@@ -30,6 +30,8 @@ namespace Rhino.DocObjects
 
     public GeometryBase Geometry() { return m_piece ?? m_object?.Geometry; }
     public Curve Curve() { return Geometry() as Curve; }
+    public BrepEdge Edge() { return Geometry() as BrepEdge; }
+    public BrepFace Face() { return Geometry() as BrepFace; }
     public Point Point() { return Geometry() as Point; }
     public PointCloud PointCloud() { return Geometry() as PointCloud; }
     public TextDot TextDot() { return Geometry() as TextDot; }

@@ -101,7 +101,7 @@ namespace Rhino.DocObjects
     public void RemoveDisplayModeOverride() { m_display_mode_overrides = null; }
     public void RemoveDisplayModeOverride(Guid rhinoViewportId) { m_display_mode_overrides?.Remove(rhinoViewportId); }
 
-    public Geometry.MeshingParameters CustomMeshingParameters { get; private set; }
+    public Geometry.MeshingParameters CustomMeshingParameters { get; set; }
     public bool SetCustomMeshingParameters(Geometry.MeshingParameters mp) { CustomMeshingParameters = mp; return true; }
     public void DisableCustomMeshingParameters() { CustomMeshingParameters = null; }
 
@@ -135,6 +135,44 @@ namespace Rhino.DocObjects
     }
     public bool DeleteUserString(string key) { return m_user_strings.Remove(key); }
     public void DeleteAllUserStrings() { m_user_strings.Clear(); }
+
+    // Which clipping planes clip the object: all (no list), none (an empty inclusion list), or the listed ones (or all but them).
+    System.Guid[] m_clip_ids;
+    bool m_clip_is_exclusion;
+    public void SetClipParticipationForAll() { m_clip_ids = null; m_clip_is_exclusion = false; }
+    public void SetClipParticipationForNone() { m_clip_ids = new System.Guid[0]; m_clip_is_exclusion = false; }
+    public void SetClipParticipationList(System.Collections.Generic.IEnumerable<System.Guid> clippingPlaneIds) { SetClipParticipationList(clippingPlaneIds, false); }
+    public void SetClipParticipationList(System.Collections.Generic.IEnumerable<System.Guid> clippingPlaneIds, bool isExclusionList)
+    {
+      m_clip_ids = clippingPlaneIds == null ? null : System.Linq.Enumerable.ToArray(System.Linq.Enumerable.Distinct(clippingPlaneIds));
+      m_clip_is_exclusion = m_clip_ids != null && isExclusionList;
+    }
+    /// <summary>The listed clipping planes; null when all clip the object.</summary>
+    public System.Guid[] ClipParticipationList(out bool isExclusionList)
+    {
+      isExclusionList = m_clip_is_exclusion;
+      return m_clip_ids == null ? null : (System.Guid[])m_clip_ids.Clone();
+    }
+    public ObjectClipParticipationSource ClipParticipationSource { get; set; }
+    /// <summary>The section style the object is drawn with: its own, its parent's, its layer's or the sectioner's.</summary>
+    public SectionStyle ComputedSectionStyle(RhinoDoc doc, ObjectAttributes parentAttributes, bool fromSectioner, Guid sectionerId)
+    {
+      switch (SectionAttributesSource)
+      {
+        case ObjectSectionAttributesSource.FromObject:
+          return m_custom_section_style?.Duplicate() ?? (SectionStyleIndex >= 0 ? doc?.SectionStyles.FindIndex(SectionStyleIndex)?.Duplicate() : null);
+        case ObjectSectionAttributesSource.FromParent:
+          if (parentAttributes != null && parentAttributes != this) return parentAttributes.ComputedSectionStyle(doc, null, fromSectioner, sectionerId);
+          break;
+        case ObjectSectionAttributesSource.FromSectioner:
+          var sectioner = doc?.Objects.FindId(sectionerId);
+          if (sectioner?.Attributes != null && sectioner.Attributes != this) return sectioner.Attributes.ComputedSectionStyle(doc, null, fromSectioner, Guid.Empty);
+          break;
+      }
+      var layer = doc?.Layers.FindIndex(LayerIndex);
+      if (layer == null) return null;
+      return layer.GetCustomSectionStyle() ?? (layer.SectionStyleIndex >= 0 ? doc.SectionStyles.FindIndex(layer.SectionStyleIndex)?.Duplicate() : null);
+    }
 
     public ObjectAttributes Duplicate()
     {

@@ -34,6 +34,7 @@ namespace Rhino.DocObjects
     Cage = 0x08000000,
     Phantom = 0x10000000,
     ClipPlane = 0x20000000,
+    ClippingPlane = ClipPlane,
     Extrusion = 0x40000000,
     AnyObject = 0xFFFFFFFF
   }

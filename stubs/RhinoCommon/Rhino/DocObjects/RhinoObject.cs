@@ -25,6 +25,7 @@ namespace Rhino.DocObjects
       else if (geometry is Curve) obj = new CurveObject();
       else if (geometry is Brep) obj = new BrepObject();
       else if (geometry is TextDot) obj = new TextDotObject();
+      else if (geometry is TextEntity) obj = new TextObject();
       else if (geometry is Mesh) obj = new MeshObject();
       else if (geometry is InstanceReferenceGeometry) obj = new InstanceObject();
       else if (geometry is SubD) obj = new SubDObject();
@@ -51,6 +52,9 @@ namespace Rhino.DocObjects
     public uint RuntimeSerialNumber { get; }
     public override ModelComponentType ComponentType => ModelComponentType.ModelGeometry;
     public GeometryBase Geometry => m_geometry;
+    /// <summary>Whether the history record is kept when the object is replaced (set while a command replaces it).</summary>
+    internal bool CopyHistoryOnReplace { get; private set; }
+    public void SetCopyHistoryOnReplace(bool bCopy) { CopyHistoryOnReplace = bCopy; }
     public ObjectAttributes Attributes
     {
       get { return m_attributes; }

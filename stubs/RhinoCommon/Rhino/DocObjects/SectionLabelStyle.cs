@@ -5,6 +5,7 @@ namespace Rhino.DocObjects
   {
     None = 0,
     TextDotFromName = 1,
-    TextFromName = 2
+    TextFromName = 2,
+    Above = 3
   }
 }

@@ -15,9 +15,9 @@ namespace Rhino.Geometry
     public Point2d DefPoint1 { get; set; }
     public Point2d DefPoint2 { get; set; }
     internal Point2d DimlinePoint2d { get; set; }
-    /// <summary>The point the dimension arc passes through, in world coordinates.</summary>
-    public Point3d DimlinePoint => Plane.PointAt(DimlinePoint2d.X, DimlinePoint2d.Y);
-    public Point3d CenterPoint => Plane.Origin;
+    /// <summary>The point the dimension arc passes through, in plane coordinates.</summary>
+    public Point2d DimlinePoint { get { return DimlinePoint2d; } set { DimlinePoint2d = value; } }
+    public Point2d CenterPoint => Point2d.Origin;
     public Point2d ArrowPoint1 => new Point2d(Radius * Math.Cos(A1), Radius * Math.Sin(A1));
     public Point2d ArrowPoint2 => new Point2d(Radius * Math.Cos(A2), Radius * Math.Sin(A2));
     public double Radius => Math.Sqrt(DimlinePoint2d.X * DimlinePoint2d.X + DimlinePoint2d.Y * DimlinePoint2d.Y);
@@ -26,8 +26,8 @@ namespace Rhino.Geometry
     public double AngleRadians { get { double a = A2 - A1; while (a <= 0) a += 2 * Math.PI; return a; } }
     public double AngleDegrees => RhinoMath.ToDegrees(AngleRadians);
     public override double NumericValue => AngleDegrees;
-    public Line Line1 => new Line(CenterPoint, Plane.PointAt(DefPoint1.X, DefPoint1.Y));
-    public Line Line2 => new Line(CenterPoint, Plane.PointAt(DefPoint2.X, DefPoint2.Y));
+    public Line Line1 => new Line(Plane.Origin, Plane.PointAt(DefPoint1.X, DefPoint1.Y));
+    public Line Line2 => new Line(Plane.Origin, Plane.PointAt(DefPoint2.X, DefPoint2.Y));
     public Arc Arc
     {
       get
@@ -70,7 +70,7 @@ namespace Rhino.Geometry
       defpt2 = p.PointAt(DefPoint2.X, DefPoint2.Y);
       arrowpt1 = p.PointAt(Radius * Math.Cos(A1), Radius * Math.Sin(A1));
       arrowpt2 = p.PointAt(Radius * Math.Cos(A2), Radius * Math.Sin(A2));
-      dimline = DimlinePoint;
+      dimline = Plane.PointAt(DimlinePoint2d.X, DimlinePoint2d.Y);
       textpt = UseDefaultTextPoint ? Arc.MidPoint : p.PointAt(TextPosition.X, TextPosition.Y);
       return true;
     }

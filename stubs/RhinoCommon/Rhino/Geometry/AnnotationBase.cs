@@ -45,6 +45,8 @@ namespace Rhino.Geometry
       if (OverrideStyle == null) { m_override = null; return true; }
       m_override = OverrideStyle.Duplicate();
       if (m_override.ParentId == Guid.Empty) m_override.ParentId = DimensionStyleId == Guid.Empty ? Guid.NewGuid() : DimensionStyleId;
+      // fields that differ from the parent style count as overridden too
+      m_override.MarkDifferencesFrom(ParentDimensionStyle);
       return true;
     }
     public bool HasPropertyOverrides => m_override != null && m_override.HasFieldOverrides;

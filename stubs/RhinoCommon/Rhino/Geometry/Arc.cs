@@ -36,6 +36,8 @@ namespace Rhino.Geometry
     public double Angle { get { return m_angle.Length; } set { m_angle = new Interval(m_angle.T0, m_angle.T0 + value); } }
     public double AngleDegrees { get { return RhinoMath.ToDegrees(Angle); } set { Angle = RhinoMath.ToRadians(value); } }
     public double StartAngle => m_angle.T0;
+    /// <summary>Keeps the part of the arc over the angle interval (radians); false when the interval is empty.</summary>
+    public bool Trim(Interval domain) { if (domain.Length == 0 || !domain.IsValid) return false; m_angle = domain; return true; }
     public double StartAngleDegrees => RhinoMath.ToDegrees(m_angle.T0);
     public double EndAngleDegrees => RhinoMath.ToDegrees(m_angle.T1);
     public static Arc Unset => new Arc(Plane.Unset, RhinoMath.UnsetValue, RhinoMath.UnsetValue);

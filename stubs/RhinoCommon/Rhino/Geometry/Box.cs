@@ -65,6 +65,12 @@ namespace Rhino.Geometry
     {
       m_dx = new Interval(m_dx.Min - xAmount, m_dx.Max + xAmount); m_dy = new Interval(m_dy.Min - yAmount, m_dy.Max + yAmount); m_dz = new Interval(m_dz.Min - zAmount, m_dz.Max + zAmount);
     }
+    /// <summary>Makes the intervals increasing; false when the box stays degenerate.</summary>
+    public bool MakeValid()
+    {
+      m_dx.MakeIncreasing(); m_dy.MakeIncreasing(); m_dz.MakeIncreasing();
+      return IsValid;
+    }
     public void RepositionBasePlane(Point3d origin)
     {
       m_plane.ClosestParameter(origin, out double s, out double t);

@@ -47,6 +47,46 @@ namespace Rhino.Geometry
     public bool IsManifold => EdgeLines().All(e => EdgeUseCount(e) <= 2);
     public bool IsSurface => m_faces.Count == 1;
     public int FaceCount => m_faces.Count;
+    /// <summary>The closest point on the faces (a planar polygon each).</summary>
+    public Point3d ClosestPoint(Point3d testPoint)
+    {
+      return ClosestPoint(testPoint, out Point3d p, out _, out _, out _, 0, out _) ? p : Point3d.Unset;
+    }
+    public bool ClosestPoint(Point3d testPoint, out Point3d closestPoint, out ComponentIndex ci, out double s, out double t, double maximumDistance, out Vector3d normal)
+    {
+      closestPoint = Point3d.Unset; ci = new ComponentIndex(ComponentIndexType.InvalidType, -1); s = t = 0; normal = Vector3d.Zero;
+      double best = double.MaxValue;
+      for (int i = 0; i < m_faces.Count; i++)
+      {
+        var f = m_faces[i];
+        var n = PolygonNormal(f); if (!n.Unitize()) continue;
+        var plane = new Plane(f[0], n);
+        var proj = plane.ClosestPoint(testPoint);
+        Point3d q;
+        if (PointInPolygon(f, proj, plane)) q = proj;
+        else
+        {
+          q = f[0]; double dq = double.MaxValue;
+          for (int k = 0; k < f.Count; k++) { var e = new Line(f[k], f[(k + 1) % f.Count]); var c = e.ClosestPoint(testPoint, true); double dc = c.DistanceTo(testPoint); if (dc < dq) { dq = dc; q = c; } }
+        }
+        double d = q.DistanceTo(testPoint);
+        if (d < best)
+        {
+          best = d; closestPoint = q; ci = new ComponentIndex(ComponentIndexType.BrepFace, i); normal = n;
+          var face = new BrepFace(this, i); face.ClosestPoint(q, out s, out t);
+        }
+      }
+      return closestPoint.IsValid && (maximumDistance <= 0 || best <= maximumDistance);
+    }
+    static bool PointInPolygon(IList<Point3d> f, Point3d p, Plane plane)
+    {
+      plane.ClosestParameter(p, out double px, out double py);
+      var pts = f.Select(q => { plane.ClosestParameter(q, out double x, out double y); return (x, y); }).ToList();
+      bool inside = false;
+      for (int i = 0, j = pts.Count - 1; i < pts.Count; j = i++)
+        if ((pts[i].y > py) != (pts[j].y > py) && px < (pts[j].x - pts[i].x) * (py - pts[i].y) / (pts[j].y - pts[i].y) + pts[i].x) inside = !inside;
+      return inside;
+    }
     public Collections.BrepFaceList Faces => new Collections.BrepFaceList(this);
     internal Dictionary<int, System.Drawing.Color> m_face_colors = new Dictionary<int, System.Drawing.Color>();
     /// <summary>Outward when the divergence volume is positive, inward when negative, none for open breps.</summary>
@@ -74,6 +114,20 @@ namespace Rhino.Geometry
     }
     public static Brep[] CreatePlanarBreps(Curve inputLoop, double tolerance) { return CreatePlanarBreps(new[] { inputLoop }, tolerance); }
     public Collections.BrepEdgeList Edges => new Collections.BrepEdgeList(this);
+    public Collections.BrepVertexList Vertices => new Collections.BrepVertexList(this);
+    /// <summary>One outer loop per face (faces have no holes here).</summary>
+    public Collections.BrepLoopList Loops => new Collections.BrepLoopList(Faces.Select(f => f.OuterLoop));
+    public IList<Curve> Curves3D => EdgeLines().Select(l => (Curve)new LineCurve(l)).ToList();
+    public IList<Surface> Surfaces => Faces.Select(f => f.UnderlyingSurface()).ToList();
+    /// <summary>Valid when every face has at least three corners and no edge is shared by more than two faces.</summary>
+    public bool IsValidTopology(out string log)
+    {
+      if (m_faces.Count == 0) { log = "no faces"; return false; }
+      if (m_faces.Any(f => f.Count < 3)) { log = "a face has fewer than three corners"; return false; }
+      if (!IsManifold) { log = "an edge is shared by more than two faces"; return false; }
+      log = string.Empty;
+      return true;
+    }
     /// <summary>A brep from a surface that has a polygon form (plane surfaces, faces, polyline extrusions); null otherwise.</summary>
     public static Brep CreateFromSurface(Surface surface) { return surface?.ToBrep(); }
 

@@ -21,6 +21,8 @@ namespace Rhino.Geometry
     internal abstract Point3d Evaluate(double t);
 
     public Point3d PointAt(double t) { return Evaluate(t); }
+    /// <summary>The point at the middle of the curve's domain.</summary>
+    public Point3d PointAtMid => PointAt(Domain.Mid);
     public Point3d PointAtStart => Evaluate(Domain.T0);
     public Point3d PointAtEnd => Evaluate(Domain.T1);
     public Point3d PointAtNormalizedLength(double length)

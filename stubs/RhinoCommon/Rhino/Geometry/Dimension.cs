@@ -22,12 +22,13 @@ namespace Rhino.Geometry
     public double DistanceScale { get; set; } = 1.0;
 
     /// <summary>The dimension text: the value with the style's resolution, prefix and suffix.</summary>
-    public string GetDistanceDisplayText(UnitSystem unitsystem, DocObjects.DimensionStyle style)
+    public string GetDistanceDisplayText(LengthUnit unitsystem, DocObjects.DimensionStyle style)
     {
       style = style ?? DimensionStyle;
       var v = NumericValue * style.LengthFactor * DistanceScale;
       return style.Prefix + v.ToString("F" + Math.Max(0, style.LengthResolution), CultureInfo.InvariantCulture) + style.Suffix;
     }
-    public bool UpdateDimensionText(DocObjects.DimensionStyle style, UnitSystem units) { PlainText = GetDistanceDisplayText(units, style); return true; }
+    public string GetDistanceDisplayText(UnitSystem unitsystem, DocObjects.DimensionStyle style) { return GetDistanceDisplayText(LengthUnit.FromKnownUnitSystem(unitsystem), style); }
+    public bool UpdateDimensionText(DocObjects.DimensionStyle style, LengthUnit units) { PlainText = GetDistanceDisplayText(units, style); return true; }
   }
 }

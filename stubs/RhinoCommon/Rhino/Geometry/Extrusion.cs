@@ -70,9 +70,9 @@ namespace Rhino.Geometry
     public int ProfileCountWithHoles => ProfileCount + m_inner.Count;
     /// <summary>The profile plane at the normalized path position s.</summary>
     public Plane GetPathPlane(double s) { var p = m_frame; p.Origin = m_frame.Origin + m_frame.ZAxis * (m_length * s); return p; }
-    /// <summary>No mitering: the end planes are square to the path.</summary>
-    public Vector3d MiterPlaneNormalAtStart => Vector3d.Zero;
-    public Vector3d MiterPlaneNormalAtEnd => Vector3d.Zero;
+    /// <summary>The end plane normals; zero means square to the path.</summary>
+    public Vector3d MiterPlaneNormalAtStart { get; set; } = Vector3d.Zero;
+    public Vector3d MiterPlaneNormalAtEnd { get; set; } = Vector3d.Zero;
     /// <summary>The profiles at both ends and the path-direction lines at the profile's kinks (or four seams when smooth).</summary>
     public Curve[] GetWireframe()
     {

@@ -79,6 +79,8 @@ namespace Rhino.Geometry
       foreach (var hl in pattern.HatchLines) result.AddRange(DocObjects.HatchPattern.FillLines(hl, loops, patternScale * PatternScale, PatternRotation, plane));
       lines = result.ToArray();
     }
+    /// <summary>The boundary curves (pattern lines need the pattern, which the hatch keeps only by index).</summary>
+    public GeometryBase[] Explode() { return m_outer.Concat(m_inner).Select(c => (GeometryBase)c.Duplicate()).ToArray(); }
     static bool Inside(Curve loop, Point3d point, Plane plane)
     {
       plane.ClosestParameter(point, out double px, out double py);

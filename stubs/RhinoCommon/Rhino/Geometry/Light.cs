@@ -14,6 +14,8 @@ namespace Rhino.Geometry
     public LightStyle LightStyle { get; set; } = LightStyle.WorldPoint;
     public bool IsEnabled { get; set; } = true;
     public Guid Id { get; set; } = Guid.NewGuid();
+    /// <summary>The index in the document's light table; -1 for a light that is no table entry.</summary>
+    public int LightIndex { get; internal set; } = -1;
     public string Name { get; set; }
     public Point3d Location { get; set; } = Point3d.Origin;
     public Vector3d Direction { get; set; } = -Vector3d.ZAxis;

@@ -10,6 +10,7 @@ namespace Rhino.Geometry
     public LineCurve() { }
     public LineCurve(Line line) { m_line = line; Domain = new Interval(0, line.Length); }
     public LineCurve(Point3d from, Point3d to) : this(new Line(from, to)) { }
+    public LineCurve(Point2d from, Point2d to) : this(new Line(new Point3d(from.X, from.Y, 0), new Point3d(to.X, to.Y, 0))) { }
     public LineCurve(Line line, double t0, double t1) { m_line = line; Domain = new Interval(t0, t1); }
     public Line Line { get { return m_line; } set { m_line = value; } }
     public override bool IsValid => base.IsValid && m_line.IsValid;

@@ -315,6 +315,65 @@ namespace Rhino.Geometry
       m.Normals.ComputeNormals();
       return m;
     }
+    /// <summary>The closest point on the faces (within maxDistance when above zero); null when none is that close.</summary>
+    public MeshPoint ClosestMeshPoint(Point3d testPoint, double maxDistance)
+    {
+      MeshPoint best = null; double bestD = double.MaxValue;
+      for (int i = 0; i < m_faces.Count; i++)
+      {
+        var f = m_faces[i];
+        Point3d a = m_vertices[f.A], b = m_vertices[f.B], c = m_vertices[f.C];
+        var q = ClosestPointUtil.OnTriangle(testPoint, a, b, c, out double wa, out double wb, out double wc);
+        double d = q.DistanceTo(testPoint);
+        if (d < bestD) { bestD = d; best = new MeshPoint(this, i, q, new[] { wa, wb, wc, 0.0 }); }
+        if (f.IsQuad)
+        {
+          Point3d dd = m_vertices[f.D];
+          q = ClosestPointUtil.OnTriangle(testPoint, a, c, dd, out wa, out wc, out double wd);
+          d = q.DistanceTo(testPoint);
+          if (d < bestD) { bestD = d; best = new MeshPoint(this, i, q, new[] { wa, 0.0, wc, wd }); }
+        }
+      }
+      if (best == null || (maxDistance > 0 && bestD > maxDistance)) return null;
+      return best;
+    }
+    public Point3d ClosestPoint(Point3d testPoint) { return ClosestMeshPoint(testPoint, 0)?.Point ?? Point3d.Unset; }
+    public int ClosestPoint(Point3d testPoint, out Point3d pointOnMesh, double maxDistance)
+    {
+      var mp = ClosestMeshPoint(testPoint, maxDistance);
+      pointOnMesh = mp?.Point ?? Point3d.Unset;
+      return mp?.FaceIndex ?? -1;
+    }
+    /// <summary>The normal at a point of a face: the blended vertex normals, else the face normal.</summary>
+    public Vector3d NormalAt(MeshPoint meshPoint) { return meshPoint == null ? Vector3d.Unset : NormalAt(meshPoint.FaceIndex, meshPoint.T[0], meshPoint.T[1], meshPoint.T[2], meshPoint.T[3]); }
+    public Vector3d NormalAt(int faceIndex, double t0, double t1, double t2, double t3)
+    {
+      if (faceIndex < 0 || faceIndex >= m_faces.Count) return Vector3d.Unset;
+      var f = m_faces[faceIndex];
+      if (m_normals.Count == m_vertices.Count)
+      {
+        var n = new Vector3d(m_normals[f.A]) * t0 + new Vector3d(m_normals[f.B]) * t1 + new Vector3d(m_normals[f.C]) * t2 + (f.IsQuad ? new Vector3d(m_normals[f.D]) * t3 : Vector3d.Zero);
+        if (n.Unitize()) return n;
+      }
+      var fn = Vector3d.CrossProduct(m_vertices[f.B] - m_vertices[f.A], m_vertices[f.C] - m_vertices[f.A]);
+      fn.Unitize();
+      return fn;
+    }
+    /// <summary>The extrusion's polygon faces as a mesh, else a grid over its surface.</summary>
+    public static Mesh CreateFromExtrusion(Extrusion extrusion, MeshingParameters meshingParameters)
+    {
+      if (extrusion == null) return null;
+      var brep = extrusion.ToBrep();
+      if (brep != null)
+      {
+        var parts = CreateFromBrep(brep, meshingParameters);
+        if (parts == null || parts.Length == 0) return null;
+        var m = new Mesh();
+        foreach (var p in parts) m.Append(p);
+        return m;
+      }
+      return CreateFromSurface(extrusion, meshingParameters);
+    }
     /// <summary>The limit surface of a subdivision object is not evaluated: null.</summary>
     public static Mesh CreateFromSubD(SubD subd) { return null; }
     public static Mesh CreateFromSubD(SubD subd, int displayDensity) { return null; }

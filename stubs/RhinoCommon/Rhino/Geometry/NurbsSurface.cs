@@ -35,6 +35,7 @@ namespace Rhino.Geometry
     public int DegreeU => m_order_u - 1;
     public int DegreeV => m_order_v - 1;
     public Collections.NurbsSurfacePointList Points => new Collections.NurbsSurfacePointList(this);
+    public int Degree(int direction) { return direction == 0 ? DegreeU : DegreeV; }
     public int PointCountU => m_cv.GetLength(0);
     public int PointCountV => m_cv.GetLength(1);
     public bool IsRational { get { foreach (var p in m_cv) if (p.W != 1.0) return true; return false; } }

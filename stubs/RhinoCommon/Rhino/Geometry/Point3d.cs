@@ -74,6 +74,7 @@ namespace Rhino.Geometry
     public static bool operator >(Point3d a, Point3d b) { return a.CompareTo(b) > 0; }
     public static implicit operator Point3d(Point3f p) { return new Point3d(p.X, p.Y, p.Z); }
     public static explicit operator Point3d(Vector3d v) { return new Point3d(v.X, v.Y, v.Z); }
+    public static explicit operator Point3d(Point2d p) { return new Point3d(p.X, p.Y, 0); }
     public static implicit operator Point4d(Point3d p) { return new Point4d(p.X, p.Y, p.Z, 1.0); }
 
     public int CompareTo(Point3d other)

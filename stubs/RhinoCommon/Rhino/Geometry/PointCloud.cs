@@ -97,6 +97,7 @@ namespace Rhino.Geometry
       return true;
     }
     public Point3d[] GetPoints() { return m_points.ToArray(); }
+    public double[] GetPointValues() { return m_values.ToArray(); }
     public Vector3d[] GetNormals() { return m_normals.ToArray(); }
     public Color[] GetColors() { return m_colors.ToArray(); }
     public Point3d PointAt(int index) { return m_points[index]; }

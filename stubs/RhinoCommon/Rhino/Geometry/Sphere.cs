@@ -68,6 +68,12 @@ namespace Rhino.Geometry
     }
     public bool Translate(Vector3d delta) { m_plane.Origin = m_plane.Origin + delta; return true; }
     public Brep ToBrep() { return null; }
+    /// <summary>The half circle from pole to pole turned about the axis.</summary>
+    public RevSurface ToRevSurface()
+    {
+      var p = m_plane;
+      return RevSurface.Create(new ArcCurve(new Arc(new Plane(p.Origin, -p.ZAxis, p.XAxis), m_radius, Math.PI)), new Line(p.Origin, p.Origin + p.ZAxis), 0, 2 * Math.PI);
+    }
     public NurbsSurface ToNurbsSurface() { return NurbsSurface.CreateFromSphere(this); }
   }
 }

@@ -32,6 +32,27 @@ namespace Rhino.Geometry
     /// <summary>Nothing is cached: the control net is all there is.</summary>
     public void UpdateSurfaceMeshCache(bool lazyUpdate) { }
     public void ClearEvaluationCache() { }
+    public void CopyEvaluationCache(SubD source) { }
+    /// <summary>Reverses the orientation of the control net's faces.</summary>
+    public bool Flip() { if (m_net == null) return false; m_net.Flip(true, true, true); return true; }
+    /// <summary>The control net's edges as lines (each edge once).</summary>
+    public Curve[] DuplicateEdgeCurves()
+    {
+      if (m_net == null) return new Curve[0];
+      var seen = new HashSet<(int, int)>();
+      var result = new List<Curve>();
+      foreach (var f in m_net.m_faces)
+      {
+        var idx = f.IsQuad ? new[] { f.A, f.B, f.C, f.D } : new[] { f.A, f.B, f.C };
+        for (int i = 0; i < idx.Length; i++)
+        {
+          int a = idx[i], b = idx[(i + 1) % idx.Length];
+          if (!seen.Add((Math.Min(a, b), Math.Max(a, b)))) continue;
+          result.Add(new LineCurve(m_net.m_vertices[a], m_net.m_vertices[b]));
+        }
+      }
+      return result.ToArray();
+    }
     public bool SurfaceMeshCacheExists(bool textureCoordinatesExist, bool curvatureExists, bool colorsExist) { return false; }
     public bool IsSolid => m_net != null && m_net.IsClosed;
     public Collections.SubDVertexList Vertices => new Collections.SubDVertexList(this);

@@ -121,6 +121,30 @@ namespace Rhino.Input
       outputString = v;
       return rc;
     }
+    /// <summary>Viewports picked by typing their view names, one an item, until Enter.</summary>
+    public static Result GetViewports(string prompt, out Display.RhinoViewport[] viewports)
+    {
+      viewports = null;
+      var doc = RhinoDoc.ActiveDoc;
+      var picked = new List<Display.RhinoViewport>();
+      var gs = new GetString();
+      gs.SetCommandPrompt(prompt);
+      gs.AcceptNothing(true);
+      var rc = Wrap(() =>
+      {
+        while (true)
+        {
+          var r = gs.Get();
+          if (r == GetResult.Nothing) return picked.Count > 0 ? Result.Success : Result.Nothing;
+          if (r != GetResult.String) return gs.CommandResult();
+          var view = doc?.Views.Find(gs.StringResult(), false);
+          if (view == null) RhinoApp.WriteLine("Unknown view: {0}", gs.StringResult());
+          else if (!picked.Contains(view.ActiveViewport)) picked.Add(view.ActiveViewport);
+        }
+      });
+      if (rc == Result.Success) viewports = picked.ToArray();
+      return rc;
+    }
     public static Result GetBool(string prompt, bool acceptNothing, string offPrompt, string onPrompt, ref bool boolValue)
     {
       var go = new GetOption();

@@ -84,6 +84,9 @@ namespace Rhino.PlugIns
       var p = Find(pluginId);
       return p == null ? null : new PlugInInfo(p);
     }
+    /// <summary>Plug-ins are loaded by the host at start; true when the one with the id is loaded.</summary>
+    public static bool LoadPlugIn(Guid pluginId) { return Find(pluginId) != null; }
+    public static PersistentSettings GetPluginSettings(Guid plugInId, bool load) { return PersistentSettings.FromPlugInId(plugInId); }
     public static PlugIn Find(Guid pluginId)
     {
       return s_loaded.Find(p => p.Id == pluginId);

@@ -39,6 +39,8 @@ namespace Rhino.Render
     public RhinoDoc DocumentAssoc { get { return DocumentOwner ?? m_assoc ?? Parent?.DocumentAssoc; } set { m_assoc = value; } }
     public RhinoDoc Document => DocumentAssoc;
     public bool IsReference { get; internal set; }
+    /// <summary>The length unit of the content's document (none for free contents).</summary>
+    public LengthUnit ModelUnits => DocumentAssoc?.ModelUnits ?? LengthUnit.None;
     public bool IsHiddenByAutoDelete { get; internal set; }
     public bool IsDefaultInstance { get; internal set; }
 
@@ -102,6 +104,19 @@ namespace Rhino.Render
     internal static void RaiseReplaced(RenderContent c) { ContentReplaced?.Invoke(c, new RenderContentEventArgs(c)); }
 
     internal abstract RenderContent CreateEmpty();
+    /// <summary>Puts the new content in this one's place in the document's table.</summary>
+    public bool Replace(RenderContent newContent)
+    {
+      var doc = DocumentOwner;
+      if (doc == null || newContent == null || newContent.Kind != Kind) return false;
+      switch (this)
+      {
+        case RenderMaterial m: return doc.RenderMaterials.ReplaceContent(m, (RenderMaterial)newContent);
+        case RenderTexture t: return doc.RenderTextures.ReplaceContent(t, (RenderTexture)newContent);
+        case RenderEnvironment e: return doc.RenderEnvironments.ReplaceContent(e, (RenderEnvironment)newContent);
+        default: return false;
+      }
+    }
 
     /// <summary>A free copy with a new id: fields, slots and children are copied.</summary>
     public RenderContent MakeCopy()

@@ -31,6 +31,16 @@ namespace Rhino.Render
       content.DocumentOwner = null;
       return true;
     }
+    internal bool ReplaceContent(T oldContent, T newContent)
+    {
+      int i = m_items.IndexOf(oldContent);
+      if (i < 0 || newContent == null || newContent.DocumentOwner != null) return false;
+      newContent.DocumentOwner = Document;
+      m_items[i] = newContent;
+      oldContent.DocumentOwner = null;
+      RenderContent.RaiseReplaced(newContent);
+      return true;
+    }
     public T Find(Guid id) { return m_items.FirstOrDefault(c => c.Id == id); }
     public bool BeginChange(RenderContent.ChangeContexts changeContext) { return true; }
     public bool EndChange() { return true; }

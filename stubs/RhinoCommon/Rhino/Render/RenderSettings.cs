@@ -33,6 +33,8 @@ namespace Rhino.Render
     public string Snapshot { get; set; }
     public string SpecificViewport { get; set; }
 
+    /// <summary>The settings with their current values (the document keeps them up to date).</summary>
+    public RenderSettings UpdateDefaults() { return this; }
     public Guid RenderEnvironmentId(EnvironmentUsage usage) { return m_environment_ids.TryGetValue(usage, out var id) ? id : Guid.Empty; }
     public void SetRenderEnvironmentId(EnvironmentUsage usage, Guid id) { m_environment_ids[usage] = id; }
     public bool RenderEnvironmentOverride(EnvironmentUsage usage) { return m_environment_overrides.TryGetValue(usage, out var on) && on; }

@@ -37,6 +37,8 @@ namespace Rhino.Render
       set { m_azimuth = value; }
     }
 
+    /// <summary>The local date and time of the sun position.</summary>
+    public DateTime DateTime { get { return GetDateTime(DateTimeKind.Local); } set { SetDateTime(value, value.Kind == DateTimeKind.Utc ? DateTimeKind.Utc : DateTimeKind.Local); } }
     public DateTime GetDateTime(DateTimeKind kind)
     {
       if (kind == DateTimeKind.Utc) return DateTime.SpecifyKind(m_local.AddHours(-(TimeZone + (DaylightSavingOn ? DaylightSavingMinutes / 60.0 : 0))), DateTimeKind.Utc);

@@ -83,10 +83,13 @@ namespace Rhino.Render
     }
     public void SetUvw(Vector3d shift, Vector3d repeat, Vector3d rotationDegrees) { m_uvw_shift = shift; m_uvw_repeat = repeat; m_uvw_rotation = rotationDegrees; }
     /// <summary>Scale by repeat, rotate about W, then shift.</summary>
+    Transform m_uvw = Transform.Unset;
     public Transform UvwTransform
     {
+      set { m_uvw = value; }
       get
       {
+        if (m_uvw.IsValid) return m_uvw;
         var s = Transform.Scale(Plane.WorldXY, m_uvw_repeat.X, m_uvw_repeat.Y, m_uvw_repeat.Z);
         var r = Transform.Rotation(RhinoMath.ToRadians(m_uvw_rotation.Z), Vector3d.ZAxis, Point3d.Origin);
         return Transform.Translation(m_uvw_shift) * r * s;

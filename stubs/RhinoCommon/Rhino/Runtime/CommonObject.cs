@@ -9,6 +9,8 @@ namespace Rhino.Runtime
     bool m_disposed;
     public virtual bool IsValid => !m_disposed;
     public bool IsDocumentControlled { get; internal set; }
+    /// <summary>Whether objects are checked for corruption as they are made (a debugging switch).</summary>
+    public static bool PerformCorruptionTesting { get; set; }
     public bool Disposed => m_disposed;
     public void Dispose() { Dispose(true); GC.SuppressFinalize(this); }
     protected virtual void Dispose(bool disposing) { m_disposed = true; }

@@ -13,6 +13,7 @@ namespace Rhino.Runtime
     public static void ExceptionReport(string source, Exception ex)
     {
       if (ex == null) return;
+      OnExceptionReport?.Invoke(source, ex);
       Console.WriteLine(string.IsNullOrEmpty(source) ? "Exception: {1}" : "Exception ({0}): {1}", source, ex);
     }
 
@@ -76,6 +77,37 @@ namespace Rhino.Runtime
       {
         using (var md5 = System.Security.Cryptography.MD5.Create())
           return new Guid(md5.ComputeHash(System.Text.Encoding.UTF8.GetBytes(Environment.MachineName)));
+      }
+    }
+    public delegate void ExceptionReportDelegate(object source, Exception ex);
+    /// <summary>Raised for each exception reported.</summary>
+    public static event ExceptionReportDelegate OnExceptionReport;
+    /// <summary>Whether the package manager may offer daily builds; kept for the session.</summary>
+    public static bool DailyBuildDownloadsEnabled { get; set; }
+    /// <summary>The printers installed on this computer.</summary>
+    public static string[] GetPrinterNames()
+    {
+      var names = new System.Collections.Generic.List<string>();
+      try { foreach (string name in System.Drawing.Printing.PrinterSettings.InstalledPrinters) names.Add(name); }
+      catch (Exception) { }
+      return names.ToArray();
+    }
+    /// <summary>Adds the new package folders to the search paths, leaving out each package that has a folder there already.
+    /// A package folder is .../name/version[/framework].</summary>
+    public static void AddSearchPathsWithoutDuplicatePackages(ref System.Collections.Generic.List<string> searchPaths, System.Collections.Generic.IEnumerable<System.IO.DirectoryInfo> newPaths)
+    {
+      string PackageName(string path)
+      {
+        var parts = path.Replace('\\', '/').TrimEnd('/').Split('/');
+        for (int i = parts.Length - 1; i > 0; i--)
+          if (parts[i].Contains(".") && Version.TryParse(parts[i], out _)) return parts[i - 1];
+        return path;
+      }
+      var names = new System.Collections.Generic.HashSet<string>(System.Linq.Enumerable.Select(searchPaths, PackageName), StringComparer.OrdinalIgnoreCase);
+      foreach (var dir in newPaths)
+      {
+        var name = PackageName(dir.FullName);
+        if (names.Add(name)) searchPaths.Add(dir.FullName);
       }
     }
     public static System.Reflection.Assembly LoadAssemblyFrom(string path) { return System.Reflection.Assembly.LoadFrom(path); }

@@ -18,6 +18,7 @@ namespace Rhino.Runtime
     public void Set(string name, IEnumerable<string> values) { m_values[name] = new List<string>(values).ToArray(); }
     public void Set(string name, IEnumerable<Guid> values) { m_values[name] = new List<Guid>(values).ToArray(); }
     public void Set(string name, Geometry.Point3d value) { m_values[name] = value; }
+    public void Set(string name, IEnumerable<Geometry.Point3d> values) { m_values[name] = new List<Geometry.Point3d>(values).ToArray(); }
     public void Set(string name, System.Drawing.Color value) { m_values[name] = value; }
     public void Set(string name, RhinoDoc value) { m_values[name] = value; }
     public void Set(string name, IntPtr value) { m_values[name] = value; }
@@ -37,6 +38,7 @@ namespace Rhino.Runtime
     public bool TryGetDouble(string name, out double value) { return TryGet(name, out value); }
     public bool TryGetGuid(string name, out Guid value) { return TryGet(name, out value); }
     public bool TryGetPoint(string name, out Geometry.Point3d value) { return TryGet(name, out value); }
+    public bool TryGetPoints(string name, out Geometry.Point3d[] value) { return TryGet(name, out value); }
     public bool TryGetColor(string name, out System.Drawing.Color value) { return TryGet(name, out value); }
     public bool TryGetRhinoDoc(string name, out RhinoDoc value) { return TryGet(name, out value); }
     public bool TryGetWindowHandle(string name, out IntPtr value) { return TryGet(name, out value); }

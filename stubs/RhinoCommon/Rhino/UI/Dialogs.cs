@@ -55,6 +55,35 @@ namespace Rhino.UI
       return dialog.ShowModal();
     }
     public static object ShowListBox(string title, string message, System.Collections.IList items) { return ShowListBox(title, message, items, null); }
+    /// <summary>The colour picker (an Eto colour dialog); true when a colour was chosen.</summary>
+    public static bool ShowColorDialog(ref System.Drawing.Color color) { return ShowColorDialog(ref color, false, null); }
+    public static bool ShowColorDialog(ref System.Drawing.Color color, bool includeButtonColors, string dialogTitle)
+    {
+      var dialog = new Eto.Forms.ColorDialog { Color = Eto.Drawing.Color.FromArgb(color.ToArgb()) };
+      if (dialog.ShowDialog((Eto.Forms.Window)null) != Eto.Forms.DialogResult.Ok) return false;
+      color = System.Drawing.Color.FromArgb(dialog.Color.ToArgb());
+      return true;
+    }
+    public static bool ShowColorDialog(ref Display.Color4f color, bool allowAlpha)
+    {
+      var c = color.AsSystemColor();
+      if (!ShowColorDialog(ref c, false, null)) return false;
+      color = new Display.Color4f(allowAlpha ? c : System.Drawing.Color.FromArgb(255, c));
+      return true;
+    }
+    /// <summary>A list of the active document's layers to pick one from; true when one was picked.</summary>
+    public static bool ShowSelectLayerDialog(ref int layerIndex, string dialogTitle, bool showNewLayerButton, bool showSetCurrentButton, ref bool initialSetCurrentState)
+    {
+      var doc = RhinoDoc.ActiveDoc;
+      if (doc == null) return false;
+      var layers = new System.Collections.Generic.List<DocObjects.Layer>();
+      foreach (var layer in doc.Layers) if (!layer.IsDeleted) layers.Add(layer);
+      int current = layerIndex;
+      var picked = ShowListBox(dialogTitle, dialogTitle, layers, layers.Find(l => l.Index == current)) as DocObjects.Layer;
+      if (picked == null) return false;
+      layerIndex = picked.Index;
+      return true;
+    }
     /// <summary>A window showing the (read-only) text.</summary>
     public static void ShowTextDialog(string message, string title)
     {

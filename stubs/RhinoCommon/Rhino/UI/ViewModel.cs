@@ -28,6 +28,9 @@ namespace Rhino.UI
       return true;
     }
 
+    /// <summary>Asked when the dialog showing the view model is to close with OK; false keeps it open.</summary>
+    public virtual bool OkToClose(object parent) { return true; }
+
     // units used by unit-parsing controls bound to this view model
     public UnitSystem UnitSystem { get; set; } = UnitSystem.Millimeters;
     public int DistanceDisplayPrecision { get; set; } = 3;

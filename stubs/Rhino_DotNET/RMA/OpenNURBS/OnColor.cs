@@ -17,6 +17,6 @@ namespace RMA.OpenNURBS
     public int Alpha => m_color.A;
     public void SetRGB(int red, int green, int blue) { m_color = Color.FromArgb(m_color.A, red, green, blue); }
     public Color ToColor() { return m_color; }
-    public static implicit operator Color(OnColor c) { return c.m_color; }
+    public static explicit operator Color(OnColor c) { return c.m_color; }
   }
 }

@@ -3,7 +3,7 @@ using System.Drawing;
 
 namespace RMA.OpenNURBS
 {
-  public class OnMaterial
+  public class OnMaterial : IOnMaterial
   {
     public const double MaxShine = 255.0;
     public OnMaterial() { }

@@ -1,7 +1,7 @@
 // Stand-in for the older host API's meshing settings.
 namespace RMA.OpenNURBS
 {
-  public class OnMeshParameters
+  public class OnMeshParameters : IOnMeshParameters
   {
     public OnMeshParameters() { }
     public double m_grid_amplification = 1.0;

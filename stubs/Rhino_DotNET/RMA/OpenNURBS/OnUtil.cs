@@ -1,4 +1,4 @@
-// Stand-in for the older host API's geometry helpers and constants.
+// Stand-in for the older host API's geometry functions and constants.
 namespace RMA.OpenNURBS
 {
   public static class OnUtil

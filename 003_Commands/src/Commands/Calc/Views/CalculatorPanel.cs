@@ -206,7 +206,7 @@ namespace Commands.Commands.Calc.Views
     {
       // Icons are fetched at a fixed 16x16 size. TryGet may return nothing if the resource is
       // absent.
-      return Assets.Rhino.Eto.Icons.TryGet(resourceId, new Size(16, 16));
+      return Rhino.Resources.Assets.Rhino.Eto.Icons.TryGet(resourceId, new Size(16, 16));
     }
 
     public void PanelShown(uint documentSerialNumber, ShowPanelReason reason) { }

@@ -14,6 +14,8 @@ namespace Rhino.DocObjects.Tables
     }
     public override ModelComponentType ComponentType => ModelComponentType.DimStyle;
     public int CurrentIndex { get; private set; }
+    /// <summary>The host's built-in styles (not in the table): the default style.</summary>
+    public DimensionStyle[] BuiltInStyles => new[] { new DimensionStyle { Name = "Default" } };
     public DimensionStyle Current => FindIndex(CurrentIndex);
     public bool SetCurrent(int index, bool quiet)
     {

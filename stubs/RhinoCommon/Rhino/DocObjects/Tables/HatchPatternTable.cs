@@ -26,6 +26,7 @@ namespace Rhino.DocObjects.Tables
     public override ModelComponentType ComponentType => ModelComponentType.HatchPattern;
     public int CurrentHatchPatternIndex { get; set; }
     public int Add(HatchPattern pattern) { return pattern == null ? -1 : AddComponent(pattern.Duplicate()); }
+    public int Find(string name) { return Find(name, true); }
     public int Find(string name, bool ignoreDeleted)
     {
       var h = m_items.FirstOrDefault(x => (!ignoreDeleted || !x.IsDeleted) && string.Equals(x.Name, name, StringComparison.OrdinalIgnoreCase));

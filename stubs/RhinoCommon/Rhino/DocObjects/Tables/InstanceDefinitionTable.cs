@@ -50,6 +50,25 @@ namespace Rhino.DocObjects.Tables
       idef.m_objects = objs;
       return AddComponent(idef);
     }
+    /// <summary>Adds a definition; one that has the name already gets the new geometry, description and link instead
+    /// (its instances follow), and its index is returned.</summary>
+    public int Add(string name, string description, string url, string urlTag, Point3d basePoint, IEnumerable<GeometryBase> geometry, IEnumerable<ObjectAttributes> attributes, bool quiet)
+    {
+      var existing = FindName(name);
+      if (existing == null || existing.IsDeleted)
+      {
+        int index = Add(name, description, basePoint, geometry, attributes);
+        var added = FindIndex(index);
+        if (added != null) { added.Url = url; added.UrlDescription = urlTag; }
+        return index;
+      }
+      var objs = MakeObjects(Document, geometry, attributes, basePoint);
+      if (objs.Count == 0) return -1;
+      existing.m_objects = objs;
+      existing.Description = description ?? string.Empty; existing.Url = url; existing.UrlDescription = urlTag;
+      existing.ModifyTime = DateTime.Now;
+      return existing.Index;
+    }
     public int Add(string name, string description, Point3d basePoint, IEnumerable<GeometryBase> geometry) { return Add(name, description, basePoint, geometry, null); }
     public int Add(string name, string description, Point3d basePoint, GeometryBase geometry, ObjectAttributes attributes)
     {
@@ -92,6 +111,7 @@ namespace Rhino.DocObjects.Tables
       idef.ModifyTime = DateTime.Now;
       return true;
     }
+    public bool ModifyGeometry(int idefIndex, IEnumerable<GeometryBase> newGeometry) { return ModifyGeometry(idefIndex, newGeometry, null); }
     public bool ModifyGeometry(int idefIndex, GeometryBase newGeometry, ObjectAttributes newAttributes)
     {
       return ModifyGeometry(idefIndex, new[] { newGeometry }, new[] { newAttributes });

@@ -92,6 +92,7 @@ namespace Rhino.DocObjects.Tables
       m_doc.RaiseLayerTableEvent(new LayerTableEventArgs(m_doc, LayerTableEventType.Undeleted, layerIndex, l, l));
       return true;
     }
+    public bool Modify(Layer newSettings, Guid layerId, bool quiet) { var l = FindId(layerId); return l != null && Modify(newSettings, l.Index, quiet); }
     public bool Modify(Layer newSettings, int layerIndex, bool quiet)
     {
       var l = FindIndex(layerIndex);

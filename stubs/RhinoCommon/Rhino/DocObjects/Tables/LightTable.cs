@@ -17,6 +17,16 @@ namespace Rhino.DocObjects.Tables
     public int Count => m_lights.Count;
     public LightObject this[int index] => index >= 0 && index < m_lights.Count ? m_lights[index] : null;
     public Render.Sun Sun => m_doc.RenderSettings.Sun;
+    /// <summary>The headlight used when the document has no lights: a camera-directional light that is no table entry.</summary>
+    public LightObject DefaultLight
+    {
+      get
+      {
+        var light = new Light { LightStyle = LightStyle.CameraDirectional, Direction = -Vector3d.ZAxis, Id = Guid.Empty };
+        var obj = new LightObject { m_geometry = light, m_attributes = m_doc.CreateDefaultAttributes(), Document = m_doc, Index = -1 };
+        return obj;
+      }
+    }
 
     public int Add(Light light) { return Add(light, null); }
     public int Add(Light light, ObjectAttributes attributes)
@@ -33,6 +43,7 @@ namespace Rhino.DocObjects.Tables
       obj.m_attributes = attrs;
       obj.Document = m_doc;
       obj.Index = m_lights.Count;
+      copy.LightIndex = obj.Index;
       copy.IsDocumentControlled = true;
       m_lights.Add(obj);
       m_doc.Modified = true;

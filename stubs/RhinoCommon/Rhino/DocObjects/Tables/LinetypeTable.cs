@@ -31,7 +31,8 @@ namespace Rhino.DocObjects.Tables
       l.SetSegments(segmentLengths);
       return AddComponent(l);
     }
-    public Linetype Find(string name) { return FindName(name); }
+    /// <summary>The index of the live linetype with the name, or -1.</summary>
+    public int Find(string name) { return FindName(name)?.Index ?? -1; }
     public int Find(string name, bool ignoreDeletedLinetypes)
     {
       var l = m_items.FirstOrDefault(x => (!ignoreDeletedLinetypes || !x.IsDeleted) && string.Equals(x.Name, name, StringComparison.OrdinalIgnoreCase));

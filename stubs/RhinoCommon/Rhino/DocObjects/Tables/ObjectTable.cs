@@ -97,6 +97,13 @@ namespace Rhino.DocObjects.Tables
       return Add(new InstanceReferenceGeometry(idef.Id, instanceXform), attributes);
     }
     public Guid AddText(TextEntity text) { return Add(text, null); }
+    /// <summary>Adds a text entity as a geometric tolerance (feature control frame) object.</summary>
+    public Guid AddGeometricTolerance(TextEntity text)
+    {
+      var id = Add(text, null);
+      if (FindId(id) is TextObject obj) obj.IsGeometricTolerance = true;
+      return id;
+    }
     public Guid AddText(TextEntity text, ObjectAttributes attributes) { return Add(text, attributes); }
     /// <summary>A text entity with the text, plane and height of the display text.</summary>
     public Guid AddText(Display.Text3d text3d, ObjectAttributes attributes)
@@ -154,6 +161,7 @@ namespace Rhino.DocObjects.Tables
     {
       return GetObjectList(new ObjectEnumeratorSettings { ObjectTypeFilter = typeFilter });
     }
+    public int ObjectCount(ObjectEnumeratorSettings filter) { return GetObjectList(filter).Count(); }
     public IEnumerable<RhinoObject> GetObjectList(ObjectEnumeratorSettings settings)
     {
       return m_objects.Where(settings.Accepts).ToList();
@@ -271,6 +279,7 @@ namespace Rhino.DocObjects.Tables
     }
     public bool Delete(ObjRef objref, bool quiet) { return objref != null && Delete(objref.ObjectId, quiet); }
     public bool Delete(RhinoObject obj, bool quiet) { return Delete(obj, quiet, false); }
+    public bool Delete(RhinoObject obj) { return Delete(obj, true, false); }
     public bool Delete(RhinoObject obj, bool quiet, bool ignoreModes)
     {
       if (obj == null || obj.IsDeleted || obj.Document != m_doc) return false;

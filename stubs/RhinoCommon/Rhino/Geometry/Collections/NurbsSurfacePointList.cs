@@ -13,5 +13,6 @@ namespace Rhino.Geometry.Collections
     public bool SetPoint(int u, int v, Point3d point) { return m_surface.SetControlPoint(u, v, point, m_surface.GetWeight(u, v)); }
     public bool SetPoint(int u, int v, Point3d point, double weight) { return m_surface.SetControlPoint(u, v, point, weight); }
     public double GetWeight(int u, int v) { return m_surface.GetWeight(u, v); }
+    public bool SetWeight(int u, int v, double weight) { return m_surface.SetControlPoint(u, v, m_surface.GetControlPoint(u, v), weight); }
   }
 }

@@ -123,6 +123,92 @@ namespace Rhino.Geometry.Intersect
       firstCircleParameter = wrap(t1); secondCircleParameter = wrap(t2);
       return Math.Abs(Math.Abs(k) - 1) <= RhinoMath.SqrtEpsilon ? PlaneCircleIntersection.Tangent : PlaneCircleIntersection.Secant;
     }
+    /// <summary>Where the plane cuts the brep's polygon faces: one line per crossed face, and no points.</summary>
+    /// <summary>Where a curve, surface, brep, extrusion or point meets the plane: overlap pieces and section curves, and crossing points.</summary>
+    public static bool GeometryPlane(GeometryBase geometry, Plane plane, double tolerance, bool joinCurves, RhinoDoc doc, out Curve[] intersectionCurves, out Point3d[] intersectionPoints)
+    {
+      intersectionCurves = new Curve[0]; intersectionPoints = new Point3d[0];
+      if (geometry == null || !plane.IsValid) return false;
+      switch (geometry)
+      {
+        case Curve curve:
+          var events = CurvePlane(curve, plane, tolerance);
+          if (events == null) return true;
+          var curves = new System.Collections.Generic.List<Curve>(); var points = new System.Collections.Generic.List<Point3d>();
+          for (int i = 0; i < events.Count; i++)
+          {
+            var e = events[i];
+            if (e.IsOverlap) { var piece = curve.Trim(e.OverlapA.T0, e.OverlapA.T1); if (piece != null) curves.Add(piece); }
+            else points.Add(e.PointA);
+          }
+          intersectionCurves = joinCurves && curves.Count > 1 ? Curve.JoinCurves(curves, tolerance) : curves.ToArray();
+          intersectionPoints = points.ToArray();
+          return true;
+        case Point point:
+          if (System.Math.Abs(plane.DistanceTo(point.Location)) <= tolerance) intersectionPoints = new[] { point.Location };
+          return true;
+        case Brep brep:
+          return BrepPlane(brep, plane, tolerance, joinCurves, out intersectionCurves, out intersectionPoints);
+        case Surface surface:
+          return BrepPlane(Brep.CreateFromSurface(surface), plane, tolerance, joinCurves, out intersectionCurves, out intersectionPoints);
+      }
+      return false;
+    }
+    public static bool BrepPlane(Brep brep, Plane plane, double tolerance, out Curve[] intersectionCurves, out Point3d[] intersectionPoints)
+    {
+      intersectionCurves = new Curve[0]; intersectionPoints = new Point3d[0];
+      if (brep == null || !plane.IsValid) return false;
+      var curves = new System.Collections.Generic.List<Curve>();
+      foreach (var f in brep.m_faces)
+      {
+        var hits = new System.Collections.Generic.List<Point3d>();
+        for (int i = 0; i < f.Count; i++)
+        {
+          var a = f[i]; var b = f[(i + 1) % f.Count];
+          double da = plane.DistanceTo(a), db = plane.DistanceTo(b);
+          if (Math.Abs(da) <= tolerance) { if (!hits.Any(h => h.DistanceTo(a) <= tolerance)) hits.Add(a); continue; }
+          if (da * db < 0 && Math.Abs(db) > tolerance) { var p = a + (b - a) * (da / (da - db)); if (!hits.Any(h => h.DistanceTo(p) <= tolerance)) hits.Add(p); }
+        }
+        if (hits.Count < 2) continue;
+        var origin = hits[0]; var dir = hits[1] - hits[0];
+        hits.Sort((p, q) => ((p - origin) * dir).CompareTo((q - origin) * dir));
+        for (int i = 0; i + 1 < hits.Count; i += 2) curves.Add(new LineCurve(hits[i], hits[i + 1]));
+      }
+      intersectionCurves = curves.ToArray();
+      return true;
+    }
+    /// <summary>As above; with joinCurves the cut segments are joined end to end into polylines.</summary>
+    public static bool BrepPlane(Brep brep, Plane plane, double tolerance, bool joinCurves, out Curve[] intersectionCurves, out Point3d[] intersectionPoints)
+    {
+      if (!BrepPlane(brep, plane, tolerance, out intersectionCurves, out intersectionPoints)) return false;
+      if (!joinCurves) return true;
+      var segments = intersectionCurves.Select(c => new Line(c.PointAtStart, c.PointAtEnd)).ToList();
+      var joined = new System.Collections.Generic.List<Curve>();
+      while (segments.Count > 0)
+      {
+        var chain = new Polyline { segments[0].From, segments[0].To };
+        segments.RemoveAt(0);
+        bool grew = true;
+        while (grew)
+        {
+          grew = false;
+          for (int i = 0; i < segments.Count; i++)
+          {
+            var l = segments[i];
+            var end = chain[chain.Count - 1]; var start = chain[0];
+            if (l.From.DistanceTo(end) <= tolerance) chain.Add(l.To);
+            else if (l.To.DistanceTo(end) <= tolerance) chain.Add(l.From);
+            else if (l.To.DistanceTo(start) <= tolerance) chain.Insert(0, l.From);
+            else if (l.From.DistanceTo(start) <= tolerance) chain.Insert(0, l.To);
+            else continue;
+            segments.RemoveAt(i); grew = true; break;
+          }
+        }
+        joined.Add(new PolylineCurve(chain));
+      }
+      intersectionCurves = joined.ToArray();
+      return true;
+    }
     /// <summary>Closest parameters of two lines; with a tolerance above zero they must come that close.</summary>
     public static bool LineLine(Line lineA, Line lineB, out double a, out double b, double tolerance, bool finiteSegments)
     {

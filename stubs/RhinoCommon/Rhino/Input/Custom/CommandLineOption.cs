@@ -10,6 +10,7 @@ namespace Rhino.Input.Custom
     public int CurrentListOptionIndex { get; internal set; }
     public string StringOptionValue { get; internal set; }
     public double NumberOptionValue { get; internal set; } = RhinoMath.UnsetValue;
+    public double CurrentNumericValue => NumberOptionValue;
     internal OptionToggle Toggle;
     internal OptionDouble Double;
     internal OptionInteger Integer;

@@ -24,9 +24,32 @@ namespace Rhino.Render.Fields
     Field AddField(string key, object value, string prompt)
     {
       if (string.IsNullOrEmpty(key) || ContainsField(key)) return null;
-      var f = new Field(key, prompt, value);
+      var f = Create(key, prompt, value);
       m_fields.Add(f);
       return f;
+    }
+    /// <summary>A field of the class for the value's type.</summary>
+    static Field Create(string key, string prompt, object value)
+    {
+      switch (value)
+      {
+        case bool v: return new BoolField(key, prompt, v);
+        case int v: return new IntField(key, prompt, v);
+        case float v: return new FloatField(key, prompt, v);
+        case double v: return new DoubleField(key, prompt, v);
+        case string v: return new StringField(key, prompt, v);
+        case Guid v: return new GuidField(key, prompt, v);
+        case Color4f v: return new Color4fField(key, prompt, v);
+        case Geometry.Vector2d v: return new Vector2dField(key, prompt, v);
+        case Geometry.Vector3d v: return new Vector3dField(key, prompt, v);
+        case Geometry.Point2d v: return new Point2dField(key, prompt, v);
+        case Geometry.Point3d v: return new Point3dField(key, prompt, v);
+        case Geometry.Point4d v: return new Point4dField(key, prompt, v);
+        case Geometry.Transform v: return new TransformField(key, prompt, v);
+        case DateTime v: return new DateTimeField(key, prompt, v);
+        case byte[] v: return new ByteArrayField(key, prompt, v);
+        default: return new Field(key, prompt, value);
+      }
     }
     public Field Add(string key, bool value) { return AddField(key, value, key); }
     public Field Add(string key, int value) { return AddField(key, value, key); }
@@ -125,7 +148,7 @@ namespace Rhino.Render.Fields
     internal void CopyFrom(FieldDictionary other)
     {
       m_fields.Clear();
-      foreach (var f in other.m_fields) m_fields.Add(new Field(f.Name, f.Prompt, f.Value) { IsHiddenInAutoUI = f.IsHiddenInAutoUI, Tag = f.Tag });
+      foreach (var f in other.m_fields) { var c = Create(f.Name, f.Prompt, f.Value); c.IsHiddenInAutoUI = f.IsHiddenInAutoUI; c.Tag = f.Tag; m_fields.Add(c); }
     }
 
     public IEnumerator<Field> GetEnumerator() { return m_fields.GetEnumerator(); }

@@ -7,7 +7,18 @@ namespace Rhino.UI.Controls
   public class RhinoButtonRow : Panel
   {
     readonly StackLayout m_stack = new StackLayout { Orientation = Orientation.Horizontal, Spacing = 4 };
-    public RhinoButtonRow() { Content = m_stack; }
+    public RhinoButtonRow()
+    {
+      Content = m_stack;
+      Items = new System.Collections.ObjectModel.ObservableCollection<Control>();
+      Items.CollectionChanged += (s, e) =>
+      {
+        if (e.NewItems != null) foreach (Control c in e.NewItems) m_stack.Items.Add(c);
+        if (e.OldItems != null) foreach (Control c in e.OldItems) { var item = System.Linq.Enumerable.FirstOrDefault(m_stack.Items, i => i.Control == c); if (item != null) m_stack.Items.Remove(item); }
+      };
+    }
+    /// <summary>The controls of the row, in order.</summary>
+    public System.Collections.ObjectModel.ObservableCollection<Control> Items { get; }
     public Button AddButton(string text, EventHandler<EventArgs> click)
     {
       var b = new Button { Text = text };

@@ -19,5 +19,6 @@ namespace Rhino.UI.Controls
     }
     public ObservableCollection<Control> Items { get; }
     public Eto.Drawing.Padding ItemPadding { get; set; } = 2;
+    public bool CenterAlign { get; set; } = true;
   }
 }

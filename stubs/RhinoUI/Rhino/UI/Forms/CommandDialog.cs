@@ -16,13 +16,18 @@ namespace Rhino.UI.Forms
       m_ok = new Button { Text = "OK" };
       m_cancel = new Button { Text = "Cancel" };
       m_help = new Button { Text = "Help" };
-      m_ok.Click += (s, e) => { Result = Result.Success; Close(Result); };
+      m_ok.Click += (s, e) => { if (DataContext is ViewModel vm && !vm.OkToClose(this)) return; Result = Result.Success; Close(Result); };
       m_cancel.Click += (s, e) => { Result = Result.Cancel; Close(Result); };
       m_help.Click += (s, e) => HelpButtonClick?.Invoke(this, EventArgs.Empty);
       DefaultButton = m_ok;
       AbortButton = m_cancel;
     }
-    public bool ShowButtons { get; set; } = true;
+    /// <summary>Which of the dialog's buttons show.</summary>
+    [Flags]
+    public enum ShowButtons { None = 0, OK = 1, Cancel = 2, OkCancel = OK | Cancel, Close = 4, Single = 8 }
+    public ShowButtons Buttons { get; set; } = ShowButtons.OkCancel;
+    /// <summary>Whether the dialog keeps its place between showings (the stand-in shows no window).</summary>
+    public bool SavePosition { get; set; }
     public bool ShowHelpButton { get; set; }
     public bool FocusDefaultButtonOnLoad { get; set; } = true;
     public event EventHandler HelpButtonClick;

@@ -1,0 +1,98 @@
+using System;
+using System.IO;
+using System.Linq;
+using Commands.UI.EndAnalysis;
+using Rhino.Display;
+using Rhino.Geometry;
+using Xunit;
+
+namespace Tests
+{
+  /// <summary>The analysis panels of part 003 on the headless Eto platform.</summary>
+  [Collection("Host commands")]
+  public class CommandsPanelTests
+  {
+    [Fact]
+    public void EachAnalysisTestCommandOpensItsPanelInADialog()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        foreach (var name in new[] { "ShowEndsTest", "ShowEdgesTest", "CurvatureGraphTest", "CurvatureAnalysisTest", "EmapTest", "ThicknessTest" })
+        {
+          s.Run(name);
+          // The dialog closes at once on the headless platform, with no button pressed.
+          Assert.Contains("Command " + name + ": Cancel", s.Text);
+        }
+        Assert.DoesNotContain("failed", s.Text);
+
+        // This one registers its panel and opens it as a dock panel of the document.
+        s.Run("DirectionAnalysisTest");
+        var id = Commands.UI.DirectionAnalysis.DirectionAnalysisPanel.PanelId;
+        Assert.True(Rhino.UI.Panels.IsPanelVisible(id));
+        Assert.IsType<Commands.UI.DirectionAnalysis.DirectionAnalysisPanel>(Rhino.UI.Panels.GetPanel(id, s.Doc.RuntimeSerialNumber));
+      }
+    }
+
+    [Fact]
+    public void WebBrowserNavigatesAndShowsOrHidesItsPanel()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = Rhino.UI.DialogPanels.WebBrowserPanel.PanelId;
+        s.Run("-WebBrowser Navigate https://example.com/help \"\"");
+        Assert.Equal("https://example.com/help", Rhino.UI.DialogPanels.WebBrowserViewModel.Instance.Address);
+        Assert.True(Rhino.UI.Panels.IsPanelVisible(id));
+        var panel = Assert.IsType<Rhino.UI.DialogPanels.WebBrowserPanel>(Rhino.UI.Panels.GetPanel(id));
+        Assert.Equal("https://example.com/help", panel.Address);
+
+        s.Run("-WebBrowser Visible=Toggle \"\"");
+        Assert.False(Rhino.UI.Panels.IsPanelVisible(id));
+        s.Run("-WebBrowser Navigate \"  \"");
+        Assert.Contains("Command WebBrowser: Nothing", s.Text);
+
+        s.Run("Tutorials");
+        Assert.True(Rhino.UI.Panels.IsPanelVisible(Rhino.UI.DialogPanels.TutorialsPanel.Id));
+      }
+    }
+
+    [Fact]
+    public void EndPanelAddButtonTurnsTheModeOnForThePickedObjects()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var curve = s.Doc.Objects.AddLine(new Point3d(0, 0, 0), new Point3d(1, 0, 0));
+        var other = s.Doc.Objects.AddLine(new Point3d(0, 1, 0), new Point3d(1, 1, 0));
+        var panel = new EndAnalysisPanel(s.Doc);
+        var buttons = panel.Children.OfType<Rhino.UI.Controls.ImageButton>().ToList();
+        var mode = VisualAnalysisMode.Find(VisualAnalysisMode.RhinoEndAnalysisModeId);
+
+        Console.SetIn(new StringReader(curve + "\n\n"));
+        buttons[0].PerformClick();
+        Assert.True(s.Doc.Objects.FindId(curve).InVisualAnalysisMode(mode));
+        Assert.False(s.Doc.Objects.FindId(other).InVisualAnalysisMode(mode));
+
+        Console.SetIn(new StringReader(curve + "\n\n"));
+        buttons[1].PerformClick();
+        Assert.False(s.Doc.Objects.FindId(curve).InVisualAnalysisMode(mode));
+      }
+    }
+
+    [Fact]
+    public void EndOptionsRightClickKeepsOnlyThatOptionThenAllOfThem()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var vm = EndAnalysisViewModel.FromDoc(s.Doc);
+        vm.OpenCurveStarts = vm.OpenCurveEnds = vm.ClosedCurveSeams = vm.PolycurveJoints = true;
+        var box = new EndAnalysisCheckBox { ID = "OpenCurveEnds" };
+
+        vm.DetermineRightClickCheckStates(box);
+        Assert.Equal(new[] { false, true, false, false }, new[] { vm.OpenCurveStarts, vm.OpenCurveEnds, vm.ClosedCurveSeams, vm.PolycurveJoints });
+        Assert.False(Rhino.ApplicationSettings.EndAnalysisSettings.OpenStarts);
+
+        vm.DetermineRightClickCheckStates(box);
+        Assert.Equal(new[] { true, true, true, true }, new[] { vm.OpenCurveStarts, vm.OpenCurveEnds, vm.ClosedCurveSeams, vm.PolycurveJoints });
+      }
+    }
+  }
+}
