@@ -5,44 +5,40 @@ using RMA;
 
 namespace GrasshopperPlugin
 {
-  public class GrasshopperCommand : RMA.Rhino.MRhinoCommand
+  [Guid("CCE47239-FFD5-40ba-A086-6924FF58DBF5")]
+  public class GrasshopperCommand : Rhino.Commands.Command
   {
-    public override Guid CommandUUID()
+    public override string EnglishName
     {
-      return new Guid("{CCE47239-FFD5-40ba-A086-6924FF58DBF5}");
+      get { return "Grasshopper"; }
     }
 
-    public override string EnglishCommandName()
-    {
-      return "Grasshopper";
-    }
-
-    public override RMA.Rhino.IRhinoCommand.result RunCommand(RMA.Rhino.IRhinoCommandContext context)
+    protected override Rhino.Commands.Result RunCommand(Rhino.RhinoDoc doc, Rhino.Commands.RunMode mode)
     {
       bool rc = false;
 
       // Interactive and scripted runs call different entry points. Any other style is reported on
       // the command line and counted as a failure.
-      switch (context.m_style)
+      switch (mode)
       {
-      case RMA.Rhino.IRhinoCommandContext.COMMAND_STYLE.interactive:
+      case Rhino.Commands.RunMode.Interactive:
         rc = Grasshopper.Plugin.Commands.Run_Grasshopper();
         break;
-      case RMA.Rhino.IRhinoCommandContext.COMMAND_STYLE.script:
+      case Rhino.Commands.RunMode.Scripted:
         rc = Grasshopper.Plugin.Commands.Run_GrasshopperScripted();
         break;
       default:
-        RMA.Rhino.RhUtil.RhinoApp().Print(string.Format("Unknown command context mode: {0}\n", context.m_style));
+        Rhino.RhinoApp.WriteLine(string.Format("Unknown command context mode: {0}", mode));
         break;
       }
 
       if (rc)
       {
         // Redraw the document only when the run succeeded.
-        context.m_doc.Regen();
-        return RMA.Rhino.IRhinoCommand.result.success;
+        if (doc != null) doc.Views.Redraw();
+        return Rhino.Commands.Result.Success;
       }
-      return RMA.Rhino.IRhinoCommand.result.failure;
+      return Rhino.Commands.Result.Failure;
     }
   }
 

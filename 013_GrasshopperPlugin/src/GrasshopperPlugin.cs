@@ -9,13 +9,15 @@ using System.IO;
 
 using System.Windows.Forms;
 
+[assembly: System.Runtime.InteropServices.Guid("B45A29B1-4343-4035-989E-044E8580D9CF")]
+
 namespace GrasshopperPlugin
 {
   /// <summary>
   /// Utility plug-in that loads the add-on on demand. Its constructor hooks assembly resolution so
   /// the add-on's libraries load from this plug-in's folder or any subfolder under it.
   /// </summary>
-  public class GrasshopperPlugin : MRhinoUtilityPlugIn
+  public class GrasshopperPlugin : Rhino.PlugIns.PlugIn
   {
     public GrasshopperPlugin()
       : base()
@@ -164,7 +166,7 @@ namespace GrasshopperPlugin
       return null;
     }
 
-    public override string PlugInName()
+    public string PlugInName()
     {
       return "Grasshopper";
     }
@@ -173,29 +175,29 @@ namespace GrasshopperPlugin
     /// The plug-in and command GUIDs identify these to the host and must stay the same across
     /// builds.
     /// </summary>
-    public override Guid PlugInID()
+    public Guid PlugInID()
     {
       return new Guid("{B45A29B1-4343-4035-989E-044E8580D9CF}");
     }
 
-    public override string PlugInVersion()
+    public string PlugInVersion()
     {
       return Grasshopper.Versioning.VersionString;
     }
 
-    public override IRhinoPlugIn.plugin_load_time PlugInLoadTime()
+    public override Rhino.PlugIns.PlugInLoadTime LoadTime
     {
       // Loading is deferred until a command or script needs the plug-in, so the resolve handlers
       // only come into play then.
-      return IRhinoPlugIn.plugin_load_time.load_plugin_when_needed;
+      get { return Rhino.PlugIns.PlugInLoadTime.WhenNeeded; }
     }
 
-    public override bool AddToPlugInHelpMenu()
+    public bool AddToPlugInHelpMenu()
     {
       return true;
     }
 
-    public override bool OnDisplayPlugInHelp(IWin32Window hWnd)
+    public bool OnDisplayPlugInHelp(IWin32Window hWnd)
     {
       try
       {
@@ -209,32 +211,26 @@ namespace GrasshopperPlugin
       }
     }
 
-    public override object GetPlugInObjectInterface(ref Guid iid)
+    public override object GetPlugInObject()
     {
       // The same script interface type is returned whatever iid is asked for.
       return new Grasshopper.Plugin.GH_RhinoScriptInterface();
     }
 
-    public override int OnLoadPlugIn()
+    protected override Rhino.PlugIns.LoadReturnCode OnLoad(ref string errorMessage)
     {
       // Returning -1 tells the host the load failed.
-      if (Grasshopper.Plugin.GH_PluginUtil.LoadGrasshopper())
-        return 1;
+      if (Grasshopper.Plugin.GH_PluginUtil.LoadGrasshopper(ref errorMessage))
+        return Rhino.PlugIns.LoadReturnCode.Success;
       else
-        return -1;
+        return Rhino.PlugIns.LoadReturnCode.ErrorNoDialog;
     }
 
-    public override void OnUnloadPlugIn()
+    protected override void OnShutdown()
     {
-      Grasshopper.Plugin.GH_PluginUtil.UnloadGrasshopper();
-    }
-
-    public override void SaveProfile(string lpszSection, ref MRhinoProfileContext pc)
-    {
-      // Add-on settings are saved first, then the base class writes the host's own profile
-      // section.
+      // Add-on settings are saved first, then the add-on unloads.
       Grasshopper.Plugin.GH_PluginUtil.SaveSettings();
-      base.SaveProfile(lpszSection, ref pc);
+      Grasshopper.Plugin.GH_PluginUtil.UnloadGrasshopper();
     }
   }
 }

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using Grasshopper.Kernel;
 using Rhino.DocObjects;
+using Rhino.DocObjects.Tables;
 using Rhino.FileIO;
 
 namespace IOComponents

@@ -56,6 +56,71 @@ namespace Tests
     }
 
     [Fact]
+    public void NotificationsPanelOpensForAWarningAndTheCommandShowsOrHidesIt()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = Commands.UI.NotificationsPanel.PanelId;
+        s.Run("Notifications Hide");
+        Assert.False(Rhino.UI.Panels.IsPanelVisible(id));
+
+        var center = Rhino.Runtime.Notifications.NotificationCenter.Notifications;
+        var info = new Rhino.Runtime.Notifications.Notification { Title = "Saved", SeverityLevel = Rhino.Runtime.Notifications.Notification.Severity.Info };
+        center.Add(info);
+        Assert.False(Rhino.UI.Panels.IsPanelVisible(id));
+        var warning = new Rhino.Runtime.Notifications.Notification { Title = "Low disk", SeverityLevel = Rhino.Runtime.Notifications.Notification.Severity.Warning };
+        center.Add(warning);
+        Assert.True(Rhino.UI.Panels.IsPanelVisible(id));
+        center.Remove(info); center.Remove(warning);
+
+        s.Run("Notifications Toggle");
+        Assert.False(Rhino.UI.Panels.IsPanelVisible(id));
+        s.Run("-Notifications");
+        Assert.True(Rhino.UI.Panels.IsPanelVisible(id));
+        Assert.IsType<Commands.UI.NotificationsPanel>(Rhino.UI.Panels.GetPanel(id));
+      }
+    }
+
+    [Fact]
+    public void AttributeUserTextPageShowsAndWritesTheSelectedObjectsUserText()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var a = s.Doc.Objects.FindId(s.Doc.Objects.AddPoint(new Point3d(0, 0, 0)));
+        var b = s.Doc.Objects.FindId(s.Doc.Objects.AddPoint(new Point3d(1, 0, 0)));
+        a.Attributes.SetUserString("Part", "A-1");
+        b.Attributes.SetUserString("Part", "B-2");
+        a.Attributes.SetUserString("Maker", "%<ObjectName()>%");
+        a.Attributes.Name = "bolt";
+        b.Attributes.SetUserString("Maker", "Acme");
+        a.Select(true); b.Select(true);
+
+        // The Attribute User Text page shows this control for the selected objects.
+        var control = new Commands.UI.UserStringsPanelControl();
+        control.InitializeControls(new Rhino.UI.ObjectPropertiesPageEventArgs(null, s.Doc).Objects);
+        Assert.Equal(Commands.UI.UserStringsPanelControl.Varies, control.Items.Single(i => i.Key == "Part").Value);
+
+        control.SetItem("Material", "Steel");
+        control.RemoveItem("Maker");
+        Assert.True(control.OnApply());
+        a = s.Doc.Objects.FindId(a.Id); b = s.Doc.Objects.FindId(b.Id);
+        // "(varies)" keeps each object's own value; the removed key goes, the added one comes.
+        Assert.Equal("A-1", a.Attributes.GetUserString("Part"));
+        Assert.Equal("B-2", b.Attributes.GetUserString("Part"));
+        Assert.Equal("Steel", b.Attributes.GetUserString("Material"));
+        Assert.Null(a.Attributes.GetUserString("Maker"));
+
+        // One object: a text field shows its result and is kept as the formula.
+        b.Select(false);
+        a.Attributes.SetUserString("Maker", "%<ObjectName()>%");
+        control.InitializeControls(new Rhino.UI.ObjectPropertiesPageEventArgs(null, s.Doc).Objects);
+        Assert.Equal("bolt", control.Items.Single(i => i.Key == "Maker").Value);
+        control.OnApply();
+        Assert.Equal("%<ObjectName()>%", s.Doc.Objects.FindId(a.Id).Attributes.GetUserString("Maker"));
+      }
+    }
+
+    [Fact]
     public void EndPanelAddButtonTurnsTheModeOnForThePickedObjects()
     {
       using (var s = new CommandsTests.Session())

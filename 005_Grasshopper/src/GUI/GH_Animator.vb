@@ -298,7 +298,7 @@ Namespace Grasshopper.GUI
           ' 0.293.
           factor = -Math.Cos((factor * 0.5) * Math.PI) + 1
         Case GH_Interpolation.EaseOut
-          factor = -Math.Cos((factor * 0.5) * Math.PI) + 1
+          factor = Math.Sin((factor * 0.5) * Math.PI)
         Case GH_Interpolation.EaseInAndOut
           ' 0.5 - 0.5·cos(f·π) is slow at both ends. Example: f = 0.25 gives about 0.146.
           factor = (-Math.Cos(factor * Math.PI) * 0.5) + 0.5

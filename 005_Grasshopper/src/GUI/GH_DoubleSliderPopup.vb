@@ -168,11 +168,11 @@ Public Class GH_DoubleSliderPopup
         numValue.Value = CDec(GH_NumberSlider.MungeNumber(numValue.Value, GH_NumberSlider.GH_NumberSliderType.EvenNumbers, 0))
     End Select
   End Sub
-  Private Sub sldDigits_ValueChanged(ByVal sender As GH_Slider, ByVal nValue As Double, ByVal bIntermediate As Boolean) Handles sldDigits.ValueChanged
+  Private Sub sldDigits_ValueChanged(ByVal sender As Object, ByVal e As Base.GH_SliderEventArgs) Handles sldDigits.ValueChanged
     m_changed = True
 
     If (cmbAccuracy.SelectedIndex = 0) Then
-      Dim npoints As Integer = CInt(nValue)
+      Dim npoints As Integer = CInt(e.Value)
       numLower.DecimalPlaces = npoints
       numUpper.DecimalPlaces = npoints
       numValue.DecimalPlaces = npoints
@@ -235,7 +235,7 @@ Public Class GH_DoubleSliderPopup
     Me.Text = String.Format("{0}: {1}", m_owner.NickName, GH_NumberSlider.FormatNumber(numValue.Value, type, digits))
 
   End Sub
-  Private Sub sldValue_ValueChanged(ByVal sender As GH_Slider, ByVal nValue As Double, ByVal bIntermediate As Boolean) Handles sldValue.ValueChanged
+  Private Sub sldValue_ValueChanged(ByVal sender As Object, ByVal e As Base.GH_SliderEventArgs) Handles sldValue.ValueChanged
     m_changed = True
     ' Same tolerance as in numValue_ValueChanged, for the reverse direction.
     If Math.Abs(sldValue.Value - numValue.Value) > 1.0E-12 Then

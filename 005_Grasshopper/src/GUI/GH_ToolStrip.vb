@@ -4,7 +4,7 @@ Imports System.Drawing
 Imports Grasshopper.GUI.Theme
 Namespace Grasshopper.GUI
 
-  <EditorBrowsable(ComponentModel.EditorBrowsableState.Never), System.Diagnostics.CodeAnalysis.SuppressMessage("Microsoft.Performance", "CA1812")>
+  <EditorBrowsable(EditorBrowsableState.Never), System.Diagnostics.CodeAnalysis.SuppressMessage("Microsoft.Performance", "CA1812")>
   Public Class GH_Toolstrip
     Inherits ToolStrip
 

@@ -72,7 +72,7 @@ Namespace Grasshopper.Kernel
 #Region "Solution Management"
         ''' <summary>Gets or sets the object's current solution phase.
         ''' This should only be touched by the base class</summary>
-        Public Overridable Property Phase() As GH_SolutionPhase
+        Public Overridable Property Phase() As GH_SolutionPhase Implements IGH_ActiveObject.Phase
             Get
                 Return Me.m_phase_state
             End Get
@@ -182,7 +182,7 @@ Namespace Grasshopper.Kernel
             End Get
         End Property
 
-        Public Property MutableNickName() As Boolean
+        Public Property MutableNickName() As Boolean Implements IGH_ActiveObject.MutableNickName
             Get
                 Return m_mutable_nickname
             End Get

@@ -653,6 +653,11 @@ Namespace Grasshopper.Kernel
     ''' The document object these attributes belong to.
     ''' </summary>
     Public MustOverride ReadOnly Property Owner() As IGH_DocumentObject
+    Public ReadOnly Property DocObject() As IGH_DocumentObject Implements IGH_Attributes.DocObject
+      Get
+        Return Owner
+      End Get
+    End Property
 
     Private Function IsPickRegion(ByVal point As PointF) As Boolean Implements IGH_Attributes.IsPickRegion
       Return IsPickPoint(point)

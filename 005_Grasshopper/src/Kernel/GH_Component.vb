@@ -56,7 +56,7 @@ Namespace Grasshopper.Kernel
         Protected MustOverride Sub RegisterInputParams(ByVal pManager As GH_InputParamManager)
         Protected MustOverride Sub RegisterOutputParams(ByVal pManager As GH_OutputParamManager)
 
-        Public ReadOnly Property InConstructor() As Boolean
+        Public ReadOnly Property InConstructor() As Boolean Implements IGH_Component.InConstructor
             Get
                 Return InstanceGuid = Guid.Empty
             End Get
@@ -70,7 +70,7 @@ Namespace Grasshopper.Kernel
             m_Attributes = New GH_ComponentAttributes(Me)
         End Sub
 
-        Public ReadOnly Property Params() As GH_ComponentParamServer
+        Public ReadOnly Property Params() As GH_ComponentParamServer Implements IGH_Component.Params
             Get
                 Return m_param_server
             End Get
@@ -139,7 +139,7 @@ Namespace Grasshopper.Kernel
         End Property
 
         ''' <summary>Method for comparing incoming datasets</summary>
-        Public Property DataComparison() As GH_DataComparison
+        Public Property DataComparison() As GH_DataComparison Implements IGH_Component.DataComparison
             Get
                 Return m_DataComparison
             End Get
@@ -159,6 +159,9 @@ Namespace Grasshopper.Kernel
 
 #Region "Preview and baking (IGH_PreviewObject, IGH_BakeAwareObject)"
         Public Property MasterParameterIndex() As Integer = -1 Implements IGH_Component.MasterParameterIndex
+
+        ''' <summary>The short text shown under the component, or Nothing.</summary>
+        Public Property Message() As String Implements IGH_Component.Message
 
         Public ReadOnly Property IsValidMasterParameterIndex() As Boolean Implements IGH_Component.IsValidMasterParameterIndex
             Get
@@ -375,6 +378,19 @@ Namespace Grasshopper.Kernel
 
         Protected Overridable Sub AppendAdditionalComponentMenuItems(ByVal iMenu As ToolStripDropDown)
             'Default does nothing
+        End Sub
+
+        ''' <summary>
+        ''' Gives the init code (the text typed when the component is placed) to an input as its
+        ''' stored value, cast from text by the param's own type, e.g. "5" on a number input.
+        ''' </summary>
+        Protected Sub AssignInitCodeToInputParameter(ByVal index As Integer, ByVal code As String)
+            If String.IsNullOrEmpty(code) Then Return
+            If index < 0 OrElse index >= Params.Input.Count Then Return
+            Dim param As Object = Params.Input(index)
+            If param.GetType().GetMethod("SetPersistentData", New Type() {GetType(Object())}) Is Nothing Then Return
+            param.PersistentData.Clear()
+            param.SetPersistentData(New Object() {code})
         End Sub
 
         ''' <summary>
@@ -1054,6 +1070,102 @@ Namespace Grasshopper.Kernel
                 If bIsList Then iParam.Access = GH_ParamAccess.list
                 RegisterParam(iParam)
             End Sub
+
+            ' Overloads that take the access itself (item, list or tree) instead of a list flag.
+            Public Sub RegisterParam(ByVal iParam As IGH_Param, ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal access As GH_ParamAccess)
+                FixUpParam(iParam, sName, sNickName, sDescription)
+                iParam.Access = access
+                RegisterParam(iParam)
+            End Sub
+            Public Sub Register_GenericParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal access As GH_ParamAccess)
+                RegisterParam(New Param_GenericObject(), sName, sNickName, sDescription, access)
+            End Sub
+            Public Sub Register_IntegerParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal access As GH_ParamAccess)
+                RegisterParam(New Param_Integer(), sName, sNickName, sDescription, access)
+            End Sub
+            Public Sub Register_DoubleParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal access As GH_ParamAccess)
+                RegisterParam(New Param_Number(), sName, sNickName, sDescription, access)
+            End Sub
+            Public Sub Register_StringParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal access As GH_ParamAccess)
+                RegisterParam(New Param_String(), sName, sNickName, sDescription, access)
+            End Sub
+            Public Sub Register_BooleanParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal access As GH_ParamAccess)
+                RegisterParam(New Param_Boolean(), sName, sNickName, sDescription, access)
+            End Sub
+            Public Sub Register_PointParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal access As GH_ParamAccess)
+                RegisterParam(New Param_Point(), sName, sNickName, sDescription, access)
+            End Sub
+            Public Sub Register_ColourParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal access As GH_ParamAccess)
+                RegisterParam(New Param_Colour(), sName, sNickName, sDescription, access)
+            End Sub
+            Public Sub Register_ComplexParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, Optional ByVal bIsList As Boolean = False)
+                RegisterParam(New Param_Complex(), sName, sNickName, sDescription, bIsList)
+            End Sub
+
+            ' The Add...Parameter forms: the access is given, the index of the new param returned.
+            Public Function AddParameter(ByVal iParam As IGH_Param) As Integer
+                FixUpParam(iParam, iParam.Name, iParam.NickName, iParam.Description)
+                RegisterParam(iParam)
+                Return ParamCount - 1
+            End Function
+            Public Function AddParameter(ByVal iParam As IGH_Param, ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddNumberParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Number()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddNumberParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess, ByVal [default] As Double) As Integer
+                Dim iParam As New Param_Number()
+                RegisterParam(iParam, name, nickname, description, access)
+                iParam.AddPersistentData([default])
+                Return ParamCount - 1
+            End Function
+            Public Function AddIntegerParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Integer()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddIntegerParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess, ByVal [default] As Integer) As Integer
+                Dim iParam As New Param_Integer()
+                RegisterParam(iParam, name, nickname, description, access)
+                iParam.AddPersistentData([default])
+                Return ParamCount - 1
+            End Function
+            Public Function AddTextParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_String()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddTextParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess, ByVal [default] As String) As Integer
+                Dim iParam As New Param_String()
+                RegisterParam(iParam, name, nickname, description, access)
+                iParam.AddPersistentData([default])
+                Return ParamCount - 1
+            End Function
+            Public Function AddBooleanParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Boolean()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddBooleanParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess, ByVal [default] As Boolean) As Integer
+                Dim iParam As New Param_Boolean()
+                RegisterParam(iParam, name, nickname, description, access)
+                iParam.AddPersistentData([default])
+                Return ParamCount - 1
+            End Function
+            Public Function AddGenericParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_GenericObject()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddMatrixParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Matrix()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
         End Class
         ''' <summary>
         ''' Output params get no access mode or default data here; access stays at each param type's
@@ -1206,6 +1318,57 @@ Namespace Grasshopper.Kernel
                 FixUpParam(iParam, sName, sNickName, sDescription)
                 RegisterParam(iParam)
             End Sub
+            Public Sub Register_ComplexParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String)
+                RegisterParam(New Param_Complex(), sName, sNickName, sDescription)
+            End Sub
+
+            ' The Add...Parameter forms: the access is given, the index of the new param returned.
+            Public Function AddParameter(ByVal iParam As IGH_Param) As Integer
+                FixUpParam(iParam, iParam.Name, iParam.NickName, iParam.Description)
+                RegisterParam(iParam)
+                Return ParamCount - 1
+            End Function
+            Public Function AddParameter(ByVal iParam As IGH_Param, ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddNumberParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Number()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddIntegerParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Integer()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddTextParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_String()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddBooleanParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Boolean()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddGenericParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_GenericObject()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddMatrixParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Matrix()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
         End Class
 
         ''' <summary>
@@ -1632,7 +1795,7 @@ Namespace Grasshopper.Kernel
             End Sub
 
             ''' <summary>Calculates target path for output parameter.</summary>
-            Public ReadOnly Property ParameterTargetPath(ByVal Param_Index As Integer) As Grasshopper.Kernel.Data.GH_Path
+            Public ReadOnly Property ParameterTargetPath(ByVal Param_Index As Integer) As Grasshopper.Kernel.Data.GH_Path Implements IGH_DataAccess.ParameterTargetPath
                 Get
                     ' Gives the path SetData would use at the current item index. That is the
                     ' branch path itself, or that path with the item index appended once the

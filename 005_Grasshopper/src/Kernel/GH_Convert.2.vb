@@ -18,6 +18,28 @@ Namespace Grasshopper.Kernel
 
 #Region "conversion helpers"
     ''' <summary>
+    ''' Converts data (plain or goo) to an expression variant: booleans, integers, numbers, text,
+    ''' complex numbers, points, vectors and planes, then anything that converts to a number.
+    ''' Nothing when the data has no variant form.
+    ''' </summary>
+    Public Shared Function ToVariant(data As Object) As GH_Variant
+      If TypeOf data Is IGH_Goo Then data = DirectCast(data, IGH_Goo).ScriptVariable()
+      If data Is Nothing Then Return Nothing
+      If TypeOf data Is GH_Variant Then Return DirectCast(data, GH_Variant)
+      If TypeOf data Is Boolean Then Return New GH_Variant(DirectCast(data, Boolean))
+      If TypeOf data Is Integer Then Return New GH_Variant(DirectCast(data, Integer))
+      If TypeOf data Is Double Then Return New GH_Variant(DirectCast(data, Double))
+      If TypeOf data Is String Then Return New GH_Variant(DirectCast(data, String))
+      If TypeOf data Is Complex Then Return New GH_Variant(DirectCast(data, Complex))
+      If TypeOf data Is Point3d Then Return New GH_Variant(DirectCast(data, Point3d))
+      If TypeOf data Is Vector3d Then Return New GH_Variant(DirectCast(data, Vector3d))
+      If TypeOf data Is Plane Then Return New GH_Variant(DirectCast(data, Plane))
+      Dim d As Double
+      If ToDouble_Primary(data, d) Then Return New GH_Variant(d)
+      Return Nothing
+    End Function
+
+    ''' <summary>
     ''' Conversions are tried in a fixed order and the first success wins, so integers, booleans and
     ''' expressions take precedence over geometric measures. Reordering changes the result for
     ''' values that several converters accept.

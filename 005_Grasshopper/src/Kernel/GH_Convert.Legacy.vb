@@ -432,6 +432,12 @@ Namespace Grasshopper.Kernel
       Return False
     End Function
 #End If
+    Public Shared Function ToGHLight_Secondary(data As Object, ByRef target As GH_Light) As Boolean
+      Dim value As Light = Nothing
+      If Not ToLight_Secondary(data, value) Then Return False
+      If target Is Nothing Then target = New GH_Light(value) Else target.Value = value
+      Return True
+    End Function
     Public Shared Function ToGHLight_Primary(data As Object, ByRef target As GH_Light) As Boolean
       If data Is Nothing Then Return False
 

@@ -613,5 +613,360 @@ Namespace Grasshopper.Kernel
 
 #End Region
 
+#Region "screen types"
+    ''' <summary>
+    ''' Each edge is rounded on its own, so the size may change by one.
+    ''' </summary>
+    Public Shared Function ToRectangle(ByVal [in] As System.Drawing.RectangleF) As System.Drawing.Rectangle
+      Return System.Drawing.Rectangle.FromLTRB(Convert.ToInt32([in].Left), Convert.ToInt32([in].Top), Convert.ToInt32([in].Right), Convert.ToInt32([in].Bottom))
+    End Function
+    Public Shared Function ToSize(ByVal [in] As System.Drawing.SizeF) As System.Drawing.Size
+      Return New System.Drawing.Size(Convert.ToInt32([in].Width), Convert.ToInt32([in].Height))
+    End Function
+    Public Shared Function ToPoint(ByVal [in] As System.Drawing.PointF) As System.Drawing.Point
+      Return New System.Drawing.Point(Convert.ToInt32([in].X), Convert.ToInt32([in].Y))
+    End Function
+    ''' <summary>
+    ''' The x and y of a 3D point, for drawing on the canvas.
+    ''' </summary>
+    Public Shared Function ToPointF(ByVal [in] As Point3d) As System.Drawing.PointF
+      Return New System.Drawing.PointF(CSng([in].X), CSng([in].Y))
+    End Function
+#End Region
+
+#Region "goo"
+    ''' <summary>
+    ''' Wraps any object in the goo type that suits it best. Goo is returned as it is; anything no
+    ''' type claims ends up in a GH_ObjectWrapper, so only Nothing gives Nothing.
+    ''' </summary>
+    Public Shared Function ToGoo(ByVal data As Object) As IGH_Goo
+      If data Is Nothing Then Return Nothing
+      If TypeOf data Is IGH_Goo Then Return DirectCast(data, IGH_Goo)
+
+      If TypeOf data Is Boolean Then Return New GH_Boolean(DirectCast(data, Boolean))
+      If TypeOf data Is Integer Then Return New GH_Integer(DirectCast(data, Integer))
+      If TypeOf data Is Double Then Return New GH_Number(DirectCast(data, Double))
+      If TypeOf data Is String Then Return New GH_String(DirectCast(data, String))
+      If TypeOf data Is Color Then Return New GH_Colour(DirectCast(data, Color))
+      If TypeOf data Is Single Then Return New GH_Number(DirectCast(data, Single))
+      If TypeOf data Is Byte Then Return New GH_Integer(DirectCast(data, Byte))
+      If TypeOf data Is Guid Then Return New GH_Guid(DirectCast(data, Guid))
+      If TypeOf data Is Interval Then Return New GH_Interval(DirectCast(data, Interval))
+      If TypeOf data Is UVInterval Then Return New GH_Interval2D(DirectCast(data, UVInterval))
+      If TypeOf data Is Vector3d Then Return New GH_Vector(DirectCast(data, Vector3d))
+      If TypeOf data Is MeshFace Then Return New GH_MeshFace(DirectCast(data, MeshFace))
+
+      Dim geometry As IGH_GeometricGoo = ToGeometricGoo(data)
+      If geometry IsNot Nothing Then Return geometry
+
+      Return New GH_ObjectWrapper(data)
+    End Function
+
+    ''' <summary>
+    ''' Wraps geometry in its goo type. Returns Nothing for anything that is not geometry.
+    ''' </summary>
+    Public Shared Function ToGeometricGoo(ByVal data As Object) As IGH_GeometricGoo
+      If data Is Nothing Then Return Nothing
+      If TypeOf data Is IGH_GeometricGoo Then Return DirectCast(data, IGH_GeometricGoo)
+
+      If TypeOf data Is Point3d Then Return New GH_Point(DirectCast(data, Point3d))
+      If TypeOf data Is Point3f Then Return New GH_Point(New Point3d(DirectCast(data, Point3f)))
+      If TypeOf data Is Plane Then Return New GH_Plane(DirectCast(data, Plane))
+      If TypeOf data Is Line Then Return New GH_Line(DirectCast(data, Line))
+      If TypeOf data Is Circle Then Return New GH_Circle(DirectCast(data, Circle))
+      If TypeOf data Is Arc Then Return New GH_Arc(DirectCast(data, Arc))
+      If TypeOf data Is Box Then Return New GH_Box(DirectCast(data, Box))
+      If TypeOf data Is Rectangle3d Then Return New GH_Rectangle(DirectCast(data, Rectangle3d))
+      If TypeOf data Is Polyline Then Return New GH_Curve(New PolylineCurve(DirectCast(data, Polyline)))
+
+      If TypeOf data Is Rhino.DocObjects.RhinoObject Then data = DirectCast(data, Rhino.DocObjects.RhinoObject).Geometry
+      If TypeOf data Is Rhino.Geometry.Point Then Return New GH_Point(DirectCast(data, Rhino.Geometry.Point).Location)
+      If TypeOf data Is Curve Then Return New GH_Curve(DirectCast(data, Curve))
+      If TypeOf data Is Extrusion Then Return New GH_Extrusion(DirectCast(data, Extrusion))
+      If TypeOf data Is Brep Then
+        Dim brep As Brep = DirectCast(data, Brep)
+        If brep.Faces.Count = 1 Then Return New GH_Surface(brep)
+        Return New GH_Brep(brep)
+      End If
+      If TypeOf data Is Surface Then Return New GH_Surface(DirectCast(data, Surface))
+      If TypeOf data Is Mesh Then Return New GH_Mesh(DirectCast(data, Mesh))
+      If TypeOf data Is SubD Then Return New GH_SubD(DirectCast(data, SubD))
+      If TypeOf data Is PointCloud Then Return New GH_PointCloud(DirectCast(data, PointCloud))
+      Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Geometry held in goo, a document object or plain geometry, as a GeometryBase.
+    ''' </summary>
+    Public Shared Function ToGeometryBase(ByVal data As Object, ByRef geometry As GeometryBase) As Boolean
+      If data Is Nothing Then Return False
+      If TypeOf data Is IGH_Goo Then data = DirectCast(data, IGH_Goo).ScriptVariable()
+      If TypeOf data Is Rhino.DocObjects.RhinoObject Then data = DirectCast(data, Rhino.DocObjects.RhinoObject).Geometry
+      If TypeOf data Is GeometryBase Then
+        geometry = DirectCast(data, GeometryBase)
+        Return True
+      End If
+      Return False
+    End Function
+
+    ''' <summary>
+    ''' A copy of geometry, so the copy can change without changing the original. Value types
+    ''' are copies already and come back as they are.
+    ''' </summary>
+    Public Shared Function DuplicateGeometry(Of T)(ByVal geometry As T) As T
+      Dim geo As GeometryBase = TryCast(geometry, GeometryBase)
+      If geo Is Nothing Then Return geometry
+      Return DirectCast(CObj(geo.Duplicate()), T)
+    End Function
+
+    ''' <summary>
+    ''' Objects owned by the host document are replaced by copies of their geometry, so goo never
+    ''' holds the document's own instances.
+    ''' </summary>
+    Public Shared Function ToSafeRhinoCommonObject(ByVal data As Object) As Object
+      If TypeOf data Is Rhino.DocObjects.RhinoObject Then Return DirectCast(data, Rhino.DocObjects.RhinoObject).Geometry.Duplicate()
+      Dim geo As GeometryBase = TryCast(data, GeometryBase)
+      If geo IsNot Nothing AndAlso geo.IsDocumentControlled Then Return geo.Duplicate()
+      Return data
+    End Function
+#End Region
+
+#Region "goo conversions"
+    Public Shared Function ToGHNumber(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Number) As Boolean
+      If conversion_level <> GH_Conversion.Secondary Then
+        Dim value As Double
+        If ToDouble(data, value, GH_Conversion.Primary) Then
+          If target Is Nothing Then target = New GH_Number(value) Else target.Value = value
+          Return True
+        End If
+      End If
+      If conversion_level = GH_Conversion.Primary Then Return False
+      Return ToGHNumber_Secondary(data, target)
+    End Function
+    Public Shared Function ToGHPoint(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Point) As Boolean
+      If conversion_level <> GH_Conversion.Secondary Then
+        Dim value As Point3d
+        If ToPoint3d(data, value, GH_Conversion.Primary) Then
+          If target Is Nothing Then target = New GH_Point(value) Else target.Value = value
+          Return True
+        End If
+      End If
+      If conversion_level = GH_Conversion.Primary Then Return False
+      Return ToGHPoint_Secondary(data, target)
+    End Function
+    Public Shared Function ToGHVector(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Vector) As Boolean
+      If conversion_level <> GH_Conversion.Secondary Then
+        Dim value As Vector3d
+        If ToVector3d(data, value, GH_Conversion.Primary) Then
+          If target Is Nothing Then target = New GH_Vector(value) Else target.Value = value
+          Return True
+        End If
+      End If
+      If conversion_level = GH_Conversion.Primary Then Return False
+      Return ToGHVector_Secondary(data, target)
+    End Function
+    Public Shared Function ToGHInterval2D(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Interval2D) As Boolean
+      If conversion_level <> GH_Conversion.Secondary Then
+        Dim value As UVInterval
+        If ToUVInterval(data, value, GH_Conversion.Primary) Then
+          If target Is Nothing Then target = New GH_Interval2D(value) Else target.Value = value
+          Return True
+        End If
+      End If
+      If conversion_level = GH_Conversion.Primary Then Return False
+      Return ToGHInterval2D_Secondary(data, target)
+    End Function
+    Public Shared Function ToGHMeshFace(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_MeshFace) As Boolean
+      If conversion_level = GH_Conversion.Secondary Then Return False
+      Return ToGHMeshFace_Primary(data, target)
+    End Function
+    Public Shared Function ToGHPointCloud(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_PointCloud) As Boolean
+      If conversion_level <> GH_Conversion.Secondary AndAlso ToGHPointCloud_Primary(data, target) Then Return True
+      If conversion_level = GH_Conversion.Primary Then Return False
+      Dim value As PointCloud = Nothing
+      If Not ToPointCloud(data, value, GH_Conversion.Secondary) Then Return False
+      If target Is Nothing Then target = New GH_PointCloud(value) Else target.Value = value
+      Return True
+    End Function
+    Public Shared Function ToGHBox(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Box) As Boolean
+      If conversion_level = GH_Conversion.Secondary Then Return False
+      Dim value As Box
+      If Not ToBox_Primary(data, value) Then Return False
+      If target Is Nothing Then target = New GH_Box(value) Else target.Value = value
+      Return True
+    End Function
+    Public Shared Function ToGHRectangle(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Rectangle) As Boolean
+      Dim value As Rectangle3d
+      If Not ToRectangle3d(data, value, conversion_level) Then Return False
+      If target Is Nothing Then target = New GH_Rectangle(value) Else target.Value = value
+      Return True
+    End Function
+    Public Shared Function ToGHArc(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Arc) As Boolean
+      Dim value As Arc
+      If Not ToArc(data, value, conversion_level) Then Return False
+      If target Is Nothing Then target = New GH_Arc(value) Else target.Value = value
+      Return True
+    End Function
+    Public Shared Function ToGHCurve(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Curve) As Boolean
+      Dim value As Curve = Nothing
+      If Not ToCurve(data, value, conversion_level) Then Return False
+      If target Is Nothing Then target = New GH_Curve(value) Else target.Value = value
+      Return True
+    End Function
+    Public Shared Function ToGHBrep(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Brep) As Boolean
+      Dim value As Brep = Nothing
+      If Not ToBrep(data, value, conversion_level) Then Return False
+      If target Is Nothing Then target = New GH_Brep(value) Else target.Value = value
+      Return True
+    End Function
+    ''' <summary>
+    ''' A surface is held as a brep of one face, so only such breps convert.
+    ''' </summary>
+    Public Shared Function ToGHSurface(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Surface) As Boolean
+      Dim value As Brep = Nothing
+      Dim srf As Surface = Nothing
+      If ToSurface(data, srf, conversion_level) Then
+        value = Brep.CreateFromSurface(srf)
+      ElseIf Not ToBrep(data, value, conversion_level) OrElse value.Faces.Count <> 1 Then
+        Return False
+      End If
+      If value Is Nothing Then Return False
+      If target Is Nothing Then target = New GH_Surface(value) Else target.Value = value
+      Return True
+    End Function
+    Public Shared Function ToGHExtrusion(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Extrusion) As Boolean
+      Dim value As Extrusion = Nothing
+      If Not ToExtrusion(data, value, conversion_level) Then Return False
+      If target Is Nothing Then target = New GH_Extrusion(value) Else target.Value = value
+      Return True
+    End Function
+    Public Shared Function ToGHSubD(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_SubD) As Boolean
+      Dim value As SubD = Nothing
+      If Not ToSubD(data, value, conversion_level) Then Return False
+      If target Is Nothing Then target = New GH_SubD(value) Else target.Value = value
+      Return True
+    End Function
+
+    ''' <summary>
+    ''' The brep of a document object: breps, surfaces and extrusions give one.
+    ''' </summary>
+    Public Shared Function GetBrepFromDocument(ByVal doc As Rhino.RhinoDoc, ByVal id As Guid, ByRef brep As Brep) As Boolean
+      If doc Is Nothing Then Return False
+      Dim obj As Rhino.DocObjects.RhinoObject = doc.Objects.FindId(id)
+      If obj Is Nothing Then Return False
+      Return ToBrep(obj.Geometry, brep, GH_Conversion.Both)
+    End Function
+#End Region
+
+#Region "text"
+    ''' <summary>
+    ''' The English plural of a type name: "Curve" gives "Curves", "Box" gives "Boxes" and
+    ''' "Geometry" gives "Geometries".
+    ''' </summary>
+    Public Shared Function ToPlural(ByVal name As String) As String
+      If String.IsNullOrEmpty(name) Then Return name
+      Dim lower As String = name.ToLowerInvariant()
+      If lower.EndsWith("s") OrElse lower.EndsWith("x") OrElse lower.EndsWith("z") OrElse lower.EndsWith("ch") OrElse lower.EndsWith("sh") Then Return name & "es"
+      If lower.Length > 1 AndAlso lower.EndsWith("y") AndAlso "aeiou".IndexOf(lower(lower.Length - 2)) < 0 Then Return name.Substring(0, name.Length - 1) & "ies"
+      Return name & "s"
+    End Function
+
+    ''' <summary>
+    ''' The fraction closest to a value whose denominator does not exceed the maximum, as
+    ''' (numerator, denominator); the difference from the value is returned in deviation.
+    ''' </summary>
+    Public Shared Function ToRatio(ByVal value As Double, ByRef deviation As Double, ByVal maxDenominator As ULong) As (Double, Double)
+      If Double.IsNaN(value) OrElse Double.IsInfinity(value) Then
+        deviation = Double.NaN
+        Return (value, 1.0)
+      End If
+      ' Continued fraction expansion; the convergents are the best approximations.
+      Dim h0 As Double = 0, h1 As Double = 1
+      Dim k0 As Double = 1, k1 As Double = 0
+      Dim x As Double = value
+      Do
+        Dim a As Double = Math.Floor(x)
+        Dim h2 As Double = a * h1 + h0
+        Dim k2 As Double = a * k1 + k0
+        If k2 > maxDenominator Then Exit Do
+        h0 = h1 : h1 = h2
+        k0 = k1 : k1 = k2
+        Dim frac As Double = x - a
+        If frac < 1.0E-12 OrElse Math.Abs(value - h1 / k1) < 1.0E-12 Then Exit Do
+        x = 1.0 / frac
+      Loop
+      deviation = value - h1 / k1
+      Return (h1, k1)
+    End Function
+
+    ''' <summary>
+    ''' The SHA-1 hash of everything in the stream, folded into a Guid.
+    ''' </summary>
+    Public Shared Function ToSHA_Hash(ByVal stream As IO.MemoryStream) As Guid
+      Using sha As System.Security.Cryptography.SHA1 = System.Security.Cryptography.SHA1.Create()
+        Dim hash As Byte() = sha.ComputeHash(stream.ToArray())
+        Dim bytes(15) As Byte
+        Array.Copy(hash, bytes, 16)
+        Return New Guid(bytes)
+      End Using
+    End Function
+
+    ''' <summary>
+    ''' Type names written by the older version name classes with the EH_ prefix; they are read
+    ''' as their GH_ classes.
+    ''' </summary>
+    Public Shared Function To_GH_ClassPrefixTypeName(ByVal typeName As String) As String
+      If String.IsNullOrEmpty(typeName) Then Return typeName
+      If typeName.StartsWith("EH_") Then typeName = "GH_" & typeName.Substring(3)
+      Return typeName.Replace(".EH_", ".GH_")
+    End Function
+#End Region
+
+#Region "archives"
+    ''' <summary>
+    ''' Writes a host object into the archive as a byte array under "ON_Data".
+    ''' </summary>
+    Public Shared Function WriteCommonObject(Of T As Rhino.Runtime.CommonObject)(ByVal writer As Root.Serialization.GH_IWriter, ByVal data As T) As Boolean
+      If data Is Nothing Then Return False
+      Dim bytes As Byte() = CommonObjectToByteArray(data)
+      If bytes Is Nothing Then Return False
+      writer.SetByteArray("ON_Data", bytes)
+      Return True
+    End Function
+    ''' <summary>
+    ''' Reads a host object written by WriteCommonObject. Returns False when there is none.
+    ''' </summary>
+    Public Shared Function ReadCommonObject(Of T As Rhino.Runtime.CommonObject)(ByVal reader As Root.Serialization.GH_IReader, ByRef data As T) As Boolean
+      If Not reader.ItemExists("ON_Data") Then Return False
+      Dim obj As T = TryCast(ByteArrayToCommonObject(Of T)(reader.GetByteArray("ON_Data")), T)
+      If obj Is Nothing Then Return False
+      data = obj
+      Return True
+    End Function
+    Public Shared Function CommonObjectToByteArray(ByVal data As Rhino.Runtime.CommonObject) As Byte()
+      If data Is Nothing Then Return Nothing
+      Try
+        Using stream As New IO.MemoryStream()
+          Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+          formatter.Serialize(stream, data)
+          Return stream.ToArray()
+        End Using
+      Catch ex As Runtime.Serialization.SerializationException
+        Return Nothing
+      End Try
+    End Function
+    Public Shared Function ByteArrayToCommonObject(Of T As Rhino.Runtime.CommonObject)(ByVal bytes As Byte()) As T
+      If bytes Is Nothing OrElse bytes.Length = 0 Then Return Nothing
+      Try
+        Using stream As New IO.MemoryStream(bytes)
+          Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+          Return TryCast(formatter.Deserialize(stream), T)
+        End Using
+      Catch ex As Runtime.Serialization.SerializationException
+        Return Nothing
+      End Try
+    End Function
+#End Region
+
   End Class
 End Namespace

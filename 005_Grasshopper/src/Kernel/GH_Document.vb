@@ -827,6 +827,36 @@ Namespace Grasshopper.Kernel
 
     Public Shared Event DefaultPreviewColourChanged         As DefaultPreviewColourChangedEventHandler
     Public Shared Event DefaultSelectedPreviewColourChanged As DefaultSelectedPreviewColourChangedEventHandler
+
+    ''' <summary>
+    ''' Gets or sets the preview colour new documents start with. Setting it stores it in the
+    ''' settings and raises DefaultPreviewColourChanged.
+    ''' </summary>
+    Public Shared Property DefaultPreviewColour As Color
+      Get
+        Return m_defaultPreviewColour
+      End Get
+      Set(value As Color)
+        If m_defaultPreviewColour = value Then Return
+        m_defaultPreviewColour = value
+        Instances.Settings.SetValue("DefaultPreviewColour", value)
+        RaiseEvent DefaultPreviewColourChanged(value)
+      End Set
+    End Property
+    ''' <summary>
+    ''' Gets or sets the selected preview colour new documents start with.
+    ''' </summary>
+    Public Shared Property DefaultSelectedPreviewColour As Color
+      Get
+        Return m_defaultPreviewColourSelected
+      End Get
+      Set(value As Color)
+        If m_defaultPreviewColourSelected = value Then Return
+        m_defaultPreviewColourSelected = value
+        Instances.Settings.SetValue("DefaultPreviewColourSelected", value)
+        RaiseEvent DefaultSelectedPreviewColourChanged(value)
+      End Set
+    End Property
 #End Region
 
 #Region "preview"
@@ -853,6 +883,204 @@ Namespace Grasshopper.Kernel
 
     Dim PreviewNormalMaterial    As DisplayMaterial
     Dim PreviewSelectedMaterial  As DisplayMaterial
+
+    ''' <summary>
+    ''' Gets or sets the colour of unselected previews of this document.
+    ''' </summary>
+    Public Property PreviewColour As Color
+      Get
+        Return m_previewColour
+      End Get
+      Set(value As Color)
+        If m_previewColour = value Then Return
+        m_previewColour = value
+        PreviewNormalMaterial = Nothing
+        OnSettingsChanged(GH_DocumentSettings.Preview)
+      End Set
+    End Property
+    ''' <summary>
+    ''' Gets or sets the colour of selected previews of this document.
+    ''' </summary>
+    Public Property PreviewColourSelected As Color
+      Get
+        Return m_previewColourSelected
+      End Get
+      Set(value As Color)
+        If m_previewColourSelected = value Then Return
+        m_previewColourSelected = value
+        PreviewSelectedMaterial = Nothing
+        OnSettingsChanged(GH_DocumentSettings.Preview)
+      End Set
+    End Property
+    ''' <summary>
+    ''' Gets or sets the meshing quality of shaded previews. Changing it drops all preview meshes.
+    ''' </summary>
+    Public Property PreviewMeshType As GH_PreviewMesh
+      Get
+        Return m_previewMeshType
+      End Get
+      Set(value As GH_PreviewMesh)
+        If m_previewMeshType = value Then Return
+        m_previewMeshType = value
+        DestroyPreviewMeshes()
+        OnSettingsChanged(GH_DocumentSettings.Preview)
+      End Set
+    End Property
+    ''' <summary>
+    ''' Gets or sets the meshing parameters used when PreviewMeshType is Custom.
+    ''' </summary>
+    Public Property PreviewCustomMeshParameters As Rhino.Geometry.MeshingParameters
+      Get
+        Return m_previewMeshParams
+      End Get
+      Set(value As Rhino.Geometry.MeshingParameters)
+        m_previewMeshParams = value
+        If m_previewMeshType = GH_PreviewMesh.Custom Then DestroyPreviewMeshes()
+      End Set
+    End Property
+    ''' <summary>
+    ''' Gets the meshing parameters for the current PreviewMeshType.
+    ''' </summary>
+    Public ReadOnly Property PreviewCurrentMeshParameters As Rhino.Geometry.MeshingParameters
+      Get
+        Select Case m_previewMeshType
+          Case GH_PreviewMesh.HighQuality : Return Rhino.Geometry.MeshingParameters.QualityRenderMesh
+          Case GH_PreviewMesh.Document
+            If RhinoDocument IsNot Nothing Then Return RhinoDocument.GetMeshingParameters(RhinoDocument.MeshingParameterStyle)
+            Return Rhino.Geometry.MeshingParameters.Default
+          Case GH_PreviewMesh.Custom
+            If m_previewMeshParams IsNot Nothing Then Return m_previewMeshParams
+            Return Rhino.Geometry.MeshingParameters.Default
+          Case Else : Return Rhino.Geometry.MeshingParameters.FastRenderMesh
+        End Select
+      End Get
+    End Property
+    ''' <summary>
+    ''' Gets or sets the region of the canvas outside which previews are not drawn.
+    ''' </summary>
+    Public Property PreviewBoundary As GH_PreviewBoundary
+      Get
+        Return _boundary
+      End Get
+      Set(value As GH_PreviewBoundary)
+        _boundary = value
+        DestroyPreviewCaches()
+        OnSettingsChanged(GH_DocumentSettings.Preview)
+      End Set
+    End Property
+
+    ''' <summary>
+    ''' Drops the cached list of objects to draw and the cached clipping box; they are rebuilt on
+    ''' the next draw.
+    ''' </summary>
+    Public Sub DestroyPreviewCaches()
+      m_drawList = Nothing
+      m_attsList = Nothing
+      m_clippingBox = Rhino.Geometry.BoundingBox.Empty
+    End Sub
+    ''' <summary>
+    ''' Drops the preview meshes of every object that keeps any.
+    ''' </summary>
+    Public Sub DestroyPreviewMeshes()
+      For Each obj As IGH_DocumentObject In m_objects
+        Dim meshData = TryCast(obj, IGH_PreviewMeshData)
+        If meshData IsNot Nothing Then meshData.DestroyPreviewMeshes()
+      Next
+    End Sub
+    ''' <summary>
+    ''' Asks the views of the host document to redraw the preview of this document.
+    ''' </summary>
+    Public Sub RedrawPreviews(force As Boolean)
+      If RhinoDocument Is Nothing Then Return
+      RhinoDocument.Views.Redraw()
+    End Sub
+
+    ''' <summary>
+    ''' Gets whether a viewport with these display attributes shows render meshes.
+    ''' </summary>
+    Public Shared Function IsRenderMeshPipelineViewport(attributes As DisplayPipelineAttributes) As Boolean
+      If attributes Is Nothing Then Return False
+      If Not attributes.ShadingEnabled Then Return False
+      Return attributes.RealtimeDisplayId <> Guid.Empty OrElse attributes.EnglishName = "Rendered"
+    End Function
+    ''' <summary>
+    ''' Gets whether the viewport drawn by this pipeline shows render meshes.
+    ''' </summary>
+    Public Shared Function IsRenderMeshPipelineViewport(display As DisplayPipeline) As Boolean
+      If display Is Nothing Then Return False
+      Return IsRenderMeshPipelineViewport(display.DisplayPipelineAttributes)
+    End Function
+
+    ''' <summary>
+    ''' Builds (when missing) and returns the list of objects whose preview is drawn: preview
+    ''' capable, not hidden, and passing the preview filter.
+    ''' </summary>
+    Private Function PreviewObjects() As List(Of IGH_PreviewObject)
+      If m_drawList Is Nothing Then
+        Dim list As New List(Of IGH_PreviewObject)
+        For Each obj As IGH_DocumentObject In m_objects
+          Dim preview = TryCast(obj, IGH_PreviewObject)
+          If preview Is Nothing Then Continue For
+          If preview.Hidden OrElse Not preview.IsPreviewCapable Then Continue For
+          If m_previewFilter = GH_PreviewFilter.Selected AndAlso Not obj.Attributes.Selected Then Continue For
+          If _boundary IsNot Nothing AndAlso Not _boundary.IsVisible(obj) Then Continue For
+          list.Add(preview)
+        Next
+        m_drawList = list
+      End If
+      Return m_drawList.ConvertAll(Function(o) DirectCast(o, IGH_PreviewObject))
+    End Function
+
+    Private Function PreviewActive() As Boolean
+      If m_previewMode = GH_PreviewMode.Disabled Then Return False
+      If PreviewLocked Then Return False
+      If m_owner IsNot Nothing Then Return False
+      Return Context <> GH_DocumentContext.Unloaded AndAlso Context <> GH_DocumentContext.Close
+    End Function
+
+    Private Function PreviewClippingBox() As Rhino.Geometry.BoundingBox
+      If Not m_clippingBox.IsValid Then
+        Dim box = Rhino.Geometry.BoundingBox.Empty
+        For Each preview As IGH_PreviewObject In PreviewObjects()
+          Dim b = preview.ClippingBox
+          If b.IsValid Then box.Union(b)
+        Next
+        m_clippingBox = box
+      End If
+      Return m_clippingBox
+    End Function
+
+    Private Sub PreviewCalculateZoomExtents(sender As Object, e As CalculateBoundingBoxEventArgs)
+      If Not PreviewActive() Then Return
+      Dim box = PreviewClippingBox()
+      If box.IsValid Then e.IncludeBoundingBox(box)
+    End Sub
+    Private Sub PreviewCalculateBoundingBox(sender As Object, e As CalculateBoundingBoxEventArgs)
+      If Not PreviewActive() Then Return
+      Dim box = PreviewClippingBox()
+      If box.IsValid Then e.IncludeBoundingBox(box)
+    End Sub
+    Private Sub PreviewDrawWires(sender As Object, e As DrawEventArgs)
+      If Not PreviewActive() Then Return
+      Dim args As New GH_PreviewWireArgs(e.Viewport, e.Display, m_previewColour, e.Display.DisplayPipelineAttributes.CurveThickness)
+      For Each preview As IGH_PreviewObject In PreviewObjects()
+        preview.DrawViewportWires(args)
+      Next
+    End Sub
+    Private Sub PreviewDrawMeshes(sender As Object, e As DrawEventArgs)
+      If m_previewMode <> GH_PreviewMode.Shaded OrElse Not PreviewActive() Then Return
+      If PreviewNormalMaterial Is Nothing Then PreviewNormalMaterial = New DisplayMaterial(m_previewColour, (255 - m_previewColour.A) / 255.0)
+      Dim args As New GH_PreviewMeshArgs(e.Viewport, e.Display, PreviewNormalMaterial, PreviewCurrentMeshParameters)
+      For Each preview As IGH_PreviewObject In PreviewObjects()
+        preview.DrawViewportMeshes(args)
+      Next
+    End Sub
+    Private Sub PreviewDrawForeground(sender As Object, e As DrawEventArgs)
+      If Not PreviewActive() Then Return
+      For Each dot As TextDotPreview In PreviewTextDots
+        e.Display.DrawDot(dot.Position, dot.Text, dot.FillColor, dot.TextColor)
+      Next
+    End Sub
 #End Region
 
 #Region "preview text"
@@ -914,6 +1142,168 @@ Namespace Grasshopper.Kernel
     Friend Shared m_enableSolutions As Boolean = True
 
     Public Shared Event EnableSolutionsChanged As EnableSolutionsChangedEventHandler
+
+    ''' <summary>
+    ''' Gets or sets whether solutions may run at all. This is one switch for all documents.
+    ''' </summary>
+    Public Shared Property EnableSolutions As Boolean
+      Get
+        Return m_enableSolutions
+      End Get
+      Set(value As Boolean)
+        If m_enableSolutions = value Then Return
+        m_enableSolutions = value
+        RaiseEvent EnableSolutionsChanged(value)
+      End Set
+    End Property
+    ''' <summary>
+    ''' Gets the step the current (or last) solution is in.
+    ''' </summary>
+    Public ReadOnly Property SolutionState As GH_ProcessStep
+      Get
+        Return _state
+      End Get
+    End Property
+    ''' <summary>
+    ''' Gets how many solutions of this document are running inside each other; 0 when idle.
+    ''' </summary>
+    Public ReadOnly Property SolutionDepth As Integer
+      Get
+        Return m_solutionDepth
+      End Get
+    End Property
+    ''' <summary>
+    ''' Gets the number of the last solution; -1 before the first.
+    ''' </summary>
+    Public ReadOnly Property SolutionIndex As Integer
+      Get
+        Return m_solutionIndex
+      End Get
+    End Property
+    ''' <summary>
+    ''' Gets how long the last solution took.
+    ''' </summary>
+    Public ReadOnly Property SolutionSpan As TimeSpan
+      Get
+        Return m_solutionSpan
+      End Get
+    End Property
+    ''' <summary>
+    ''' Gets the start and duration of the latest solutions, oldest first.
+    ''' </summary>
+    Public ReadOnly Property SolutionHistory As GH_SolutionSpan()
+      Get
+        Return _solutions.ToArray()
+      End Get
+    End Property
+    ''' <summary>
+    ''' Gets whether an abort of the running solution was requested.
+    ''' </summary>
+    Public ReadOnly Property AbortRequested As Boolean
+      Get
+        Return m_abortRequested
+      End Get
+    End Property
+    ''' <summary>
+    ''' Gets the token cancelled when the running solution is aborted.
+    ''' </summary>
+    Public ReadOnly Property AbortToken As CancellationToken
+      Get
+        If m_abortSource Is Nothing Then Return CancellationToken.None
+        Return m_abortSource.Token
+      End Get
+    End Property
+    ''' <summary>
+    ''' Asks the running solution to stop after the object being solved.
+    ''' </summary>
+    Public Sub RequestAbortSolution()
+      If _state <> GH_ProcessStep.Process Then Return
+      m_abortRequested = True
+      If m_abortSource IsNot Nothing Then m_abortSource.Cancel()
+    End Sub
+
+    ''' <summary>
+    ''' Runs a new solution: every enabled active object is brought up to date in the order of
+    ''' the document.
+    ''' </summary>
+    ''' <param name="expireAllObjects">If True, all data is cleared first and every object solves again.</param>
+    Public Sub NewSolution(expireAllObjects As Boolean)
+      NewSolution(expireAllObjects, GH_SolutionMode.Default)
+    End Sub
+    ''' <summary>
+    ''' Runs a new solution in the given mode.
+    ''' </summary>
+    Public Sub NewSolution(expireAllObjects As Boolean, mode As GH_SolutionMode)
+      If Not m_enableSolutions Then Return
+      If Not m_enabled Then Return
+      ' A solution is never started inside a running solution of the same document.
+      If _state = GH_ProcessStep.Process Then Return
+
+      If expireAllObjects Then
+        For Each obj As IGH_DocumentObject In m_objects
+          Dim active = TryCast(obj, IGH_ActiveObject)
+          If active IsNot Nothing Then active.ClearData()
+        Next
+      End If
+
+      m_solutionDepth += 1
+      m_solutionIndex += 1
+      m_abortRequested = False
+      m_abortSource = New CancellationTokenSource(m_abortTimeout)
+      SyncLock m_abortSources
+        m_abortSources.Add(m_abortSource)
+      End SyncLock
+
+      Dim start = DateTime.Now
+      Dim watch = Stopwatch.StartNew()
+      _state = GH_ProcessStep.Process
+      Try
+        If m_raiseEvents Then RaiseEvent SolutionStart(Me, New GH_SolutionEventArgs(Me))
+
+        ' A copy, so objects may add or remove objects while solving.
+        For Each obj As IGH_DocumentObject In m_objects.ToArray()
+          Dim active = TryCast(obj, IGH_ActiveObject)
+          If active Is Nothing Then Continue For
+          If active.Locked Then Continue For
+          SolveObject(active)
+          If m_abortRequested OrElse m_abortSource.IsCancellationRequested Then
+            _state = GH_ProcessStep.Aborted
+            Exit For
+          End If
+        Next
+      Finally
+        watch.Stop()
+        If _state <> GH_ProcessStep.Aborted Then _state = GH_ProcessStep.PostProcess
+        m_solutionSpan = watch.Elapsed
+        _solutions.Enqueue(New GH_SolutionSpan(start, m_solutionSpan))
+        While _solutions.Count > 50
+          _solutions.Dequeue()
+        End While
+        SyncLock m_abortSources
+          m_abortSources.Remove(m_abortSource)
+        End SyncLock
+        m_solutionDepth -= 1
+      End Try
+
+      DestroyPreviewCaches()
+      If m_raiseEvents Then RaiseEvent SolutionEnd(Me, New GH_SolutionEventArgs(Me, m_solutionSpan))
+      If mode <> GH_SolutionMode.Silent Then RedrawPreviews(False)
+    End Sub
+
+    ''' <summary>
+    ''' Collects and computes one object. An exception thrown by the object fails it with an error
+    ''' message instead of ending the solution.
+    ''' </summary>
+    Private Sub SolveObject(active As IGH_ActiveObject)
+      If active.Phase = GH_SolutionPhase.Computed OrElse active.Phase = GH_SolutionPhase.Failed Then Return
+      Try
+        active.CollectData()
+        active.ComputeData()
+      Catch ex As Exception
+        active.AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Solution exception:" & ex.Message)
+        active.Phase = GH_SolutionPhase.Failed
+      End Try
+    End Sub
 #End Region
 
 #Region "scheduling"
@@ -930,6 +1320,68 @@ Namespace Grasshopper.Kernel
     ''' calls Change.
     ''' </summary>
     Private ReadOnly m_scheduleTimer        As New System.Threading.Timer(AddressOf ScheduleTimerTick, Nothing, Timeout.Infinite, Timeout.Infinite)
+
+    ''' <summary>
+    ''' Gets the delay of the pending scheduled solution in milliseconds, or ScheduleInactive.
+    ''' </summary>
+    Public ReadOnly Property ScheduleDelay As Integer
+      Get
+        Return m_scheduleDelay
+      End Get
+    End Property
+    ''' <summary>
+    ''' Schedules a new solution after a delay. Several schedules made before it runs are joined
+    ''' into one, at the earliest delay.
+    ''' </summary>
+    ''' <param name="delay">Milliseconds to wait.</param>
+    Public Sub ScheduleSolution(delay As Integer)
+      ScheduleSolution(delay, Nothing)
+    End Sub
+    ''' <summary>
+    ''' Schedules a new solution after a delay; the callback runs just before that solution.
+    ''' </summary>
+    Public Sub ScheduleSolution(delay As Integer, callback As GH_ScheduleDelegate)
+      If delay < 0 Then delay = 0
+      SyncLock m_scheduleDelegates
+        If callback IsNot Nothing Then m_scheduleDelegates.Add(callback)
+        If m_scheduleDelay > ScheduleRecursive AndAlso m_scheduleDelay <= delay Then Return
+        m_scheduleDelay = delay
+        m_scheduleTimer.Change(delay, Timeout.Infinite)
+      End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' The schedule timer ran out: the callbacks run and a new solution starts, on the user
+    ''' interface thread. While a solution runs the schedule waits for it.
+    ''' </summary>
+    Private Sub ScheduleTimerTick(state As Object)
+      If m_disposed Then Return
+      If _state = GH_ProcessStep.Process Then
+        m_scheduleTimer.Change(10, Timeout.Infinite)
+        Return
+      End If
+      Rhino.RhinoApp.InvokeOnUiThread(New Action(AddressOf RunScheduledSolution))
+    End Sub
+
+    Private Sub RunScheduledSolution()
+      Dim callbacks As GH_ScheduleDelegate()
+      SyncLock m_scheduleDelegates
+        callbacks = m_scheduleDelegates.ToArray()
+        m_scheduleDelegates.Clear()
+        m_scheduleDelay = ScheduleRecursive
+      End SyncLock
+      Try
+        For Each callback As GH_ScheduleDelegate In callbacks
+          callback(Me)
+        Next
+        NewSolution(False)
+      Finally
+        SyncLock m_scheduleDelegates
+          ' A schedule made by the callbacks or the solution keeps its own delay.
+          If m_scheduleDelay = ScheduleRecursive AndAlso m_scheduleDelegates.Count = 0 Then m_scheduleDelay = ScheduleInactive
+        End SyncLock
+      End Try
+    End Sub
 
 
 #End Region

@@ -15,7 +15,7 @@ Namespace Grasshopper.Kernel
         Implements IGH_DocumentObject
 
 #Region "members"
-        Protected m_Attributes As IGH_Attributes
+        Protected m_attributes As IGH_Attributes
         Public Overridable Property Attributes() As IGH_Attributes Implements IGH_DocumentObject.Attributes
             Get
                 If m_Attributes Is Nothing Then CreateAttributes()
@@ -70,7 +70,7 @@ Namespace Grasshopper.Kernel
             ElseIf att.IsTopLevel Then
                 RaiseEvent AttributesChanged(Me, New GH_AttributesChangedEventArgs())
             Else
-                att.GetTopLevel.Owner.OnAttributesChanged()
+                att.GetTopLevel.DocObject.OnAttributesChanged()
             End If
         End Sub
 
@@ -90,7 +90,7 @@ Namespace Grasshopper.Kernel
             ElseIf att.IsTopLevel Then
                 RaiseEvent SolutionExpired(Me, New GH_SolutionExpiredEventArgs(bRecompute))
             Else
-                att.GetTopLevel.Owner.OnSolutionExpired(bRecompute)
+                att.GetTopLevel.DocObject.OnSolutionExpired(bRecompute)
             End If
         End Sub
 
@@ -115,7 +115,7 @@ Namespace Grasshopper.Kernel
             ElseIf att.IsTopLevel Then
                 RaiseEvent DisplayExpired(Me, New GH_DisplayExpiredEventArgs(bRedraw))
             Else
-                att.GetTopLevel.Owner.OnDisplayExpired(bRedraw)
+                att.GetTopLevel.DocObject.OnDisplayExpired(bRedraw)
             End If
         End Sub
 
@@ -134,7 +134,7 @@ Namespace Grasshopper.Kernel
             ElseIf att.IsTopLevel Then
                 RaiseEvent PreviewExpired(Me, New GH_PreviewExpiredEventArgs(bRedraw))
             Else
-                att.GetTopLevel.Owner.OnPreviewExpired(bRedraw)
+                att.GetTopLevel.DocObject.OnPreviewExpired(bRedraw)
             End If
         End Sub
         Public Overridable Sub ExpirePreview(ByVal bRedraw As Boolean) Implements IGH_DocumentObject.ExpirePreview
@@ -158,7 +158,7 @@ Namespace Grasshopper.Kernel
                 RaiseEvent PingDocument(Me, arg)
                 Return arg.Document
             Else
-                Return att.GetTopLevel.Owner.OnPingDocument()
+                Return att.GetTopLevel.DocObject.OnPingDocument()
             End If
         End Function
 #End Region
@@ -249,6 +249,68 @@ Namespace Grasshopper.Kernel
 
             Return oAddAttributesMenuItem
         End Function
+        ''' <summary>Appends a menu item with a text, an optional click handler and icon, enabled and checked states.</summary>
+        Public Shared Function Menu_AppendItem(ByVal menu As System.Windows.Forms.ToolStrip, ByVal text As String) As System.Windows.Forms.ToolStripMenuItem
+            Return Menu_AppendItem(menu, text, Nothing, Nothing, True, False)
+        End Function
+        Public Shared Function Menu_AppendItem(ByVal menu As System.Windows.Forms.ToolStrip, ByVal text As String, ByVal click As EventHandler) As System.Windows.Forms.ToolStripMenuItem
+            Return Menu_AppendItem(menu, text, click, Nothing, True, False)
+        End Function
+        Public Shared Function Menu_AppendItem(ByVal menu As System.Windows.Forms.ToolStrip, ByVal text As String, ByVal click As EventHandler, ByVal enabled As Boolean) As System.Windows.Forms.ToolStripMenuItem
+            Return Menu_AppendItem(menu, text, click, Nothing, enabled, False)
+        End Function
+        Public Shared Function Menu_AppendItem(ByVal menu As System.Windows.Forms.ToolStrip, ByVal text As String, ByVal click As EventHandler, ByVal enabled As Boolean, ByVal checked As Boolean) As System.Windows.Forms.ToolStripMenuItem
+            Return Menu_AppendItem(menu, text, click, Nothing, enabled, checked)
+        End Function
+        Public Shared Function Menu_AppendItem(ByVal menu As System.Windows.Forms.ToolStrip, ByVal text As String, ByVal click As EventHandler, ByVal icon As Image) As System.Windows.Forms.ToolStripMenuItem
+            Return Menu_AppendItem(menu, text, click, icon, True, False)
+        End Function
+        Public Shared Function Menu_AppendItem(ByVal menu As System.Windows.Forms.ToolStrip, ByVal text As String, ByVal click As EventHandler, ByVal icon As Image, ByVal enabled As Boolean, ByVal checked As Boolean) As System.Windows.Forms.ToolStripMenuItem
+            Dim item As New System.Windows.Forms.ToolStripMenuItem(text, icon)
+            If click IsNot Nothing Then AddHandler item.Click, click
+            item.Enabled = enabled
+            item.Checked = checked
+            If menu IsNot Nothing Then menu.Items.Add(item)
+            Return item
+        End Function
+        Public Shared Function Menu_AppendItem(ByVal menu As System.Windows.Forms.ToolStrip, ByVal text As String, ByVal click As EventHandler, ByVal icon As Image, ByVal tag As Object) As System.Windows.Forms.ToolStripMenuItem
+            Dim item As System.Windows.Forms.ToolStripMenuItem = Menu_AppendItem(menu, text, click, icon, True, False)
+            item.Tag = tag
+            Return item
+        End Function
+
+        ''' <summary>Appends a text box item to a menu.</summary>
+        Public Shared Function Menu_AppendTextItem(ByVal menu As System.Windows.Forms.ToolStripDropDown, ByVal text As String, ByVal keydown As GH_MenuTextBoxCollection.KeyDownEventHandler, ByVal textchanged As GH_MenuTextBoxCollection.TextChangedEventHandler, ByVal lockOnFocus As Boolean, Optional ByVal width As Integer = -1, Optional ByVal enabled As Boolean = True) As System.Windows.Forms.ToolStripTextBox
+            Return Menu_AppendGenericTextItem(menu, text, keydown, textchanged, enabled, width, lockOnFocus)
+        End Function
+
+        ''' <summary>Appends any control to a menu.</summary>
+        Public Shared Function Menu_AppendCustomItem(ByVal menu As System.Windows.Forms.ToolStripDropDown, ByVal control As System.Windows.Forms.Control, Optional ByVal keydown As GH_MenuCustomControlCollection.KeyDownEventHandler = Nothing, Optional ByVal enabled As Boolean = True, Optional ByVal width As Integer = -1, Optional ByVal lockOnFocus As Boolean = True) As Boolean
+            Return Menu_AppendGenericCustomItem(menu, control, keydown, enabled, width, lockOnFocus)
+        End Function
+
+        ''' <summary>Moves an item to just after the first item whose text is one of the names.</summary>
+        Public Shared Function Menu_MoveItem(ByVal item As System.Windows.Forms.ToolStripItem, ByVal ParamArray names() As String) As Boolean
+            Return Menu_MoveItem(item, True, names)
+        End Function
+        ''' <summary>Moves an item to just after (or before) the first item whose text is one of the names.</summary>
+        Public Shared Function Menu_MoveItem(ByVal item As System.Windows.Forms.ToolStripItem, ByVal after As Boolean, ByVal ParamArray names() As String) As Boolean
+            If item Is Nothing OrElse names Is Nothing Then Return False
+            Dim owner As System.Windows.Forms.ToolStrip = item.Owner
+            If owner Is Nothing Then Return False
+            For Each name As String In names
+                For i As Integer = 0 To owner.Items.Count - 1
+                    Dim other As System.Windows.Forms.ToolStripItem = owner.Items(i)
+                    If other Is item OrElse Not String.Equals(other.Text, name, StringComparison.OrdinalIgnoreCase) Then Continue For
+                    owner.Items.Remove(item)
+                    Dim index As Integer = owner.Items.IndexOf(other)
+                    owner.Items.Insert(If(after, index + 1, index), item)
+                    Return True
+                Next
+            Next
+            Return False
+        End Function
+
         Public Shared Function Menu_AppendGenericTextItem(ByVal pMenu As System.Windows.Forms.ToolStripDropDown, ByVal sText As String, ByVal dOnKeyDown As GH_MenuTextBoxCollection.KeyDownEventHandler, Optional ByVal dOnTextChanged As GH_MenuTextBoxCollection.TextChangedEventHandler = Nothing, Optional ByVal bEnabled As Boolean = True, Optional ByVal iWidth As Integer = -1, Optional ByVal bLockFocus As Boolean = True) As System.Windows.Forms.ToolStripTextBox
 
             Dim sNameItem As New GH_MenuTextBoxCollection(pMenu, sText, bLockFocus)

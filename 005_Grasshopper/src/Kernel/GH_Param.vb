@@ -220,8 +220,8 @@ Namespace Grasshopper.Kernel
                 If TypeOf Me.Attributes Is GH_LinkedParamAttributes Then
                     If Me.Attributes.IsTopLevel Then ASSERT_Util.ASSERT(New Guid("{77D9DD8A-B1E4-413f-94E2-E5E4BF30F485}"), "Attributes are both linked and top-level at the same time.") : Return GH_ParamKind.unknown
                     Dim toplevelObject As IGH_Attributes = Me.Attributes.GetTopLevel
-                    If Not TypeOf toplevelObject.Owner Is IGH_Component Then ASSERT_Util.ASSERT(New Guid("{66E2AAF4-9566-4ea6-8F65-C6CFCDCA1052}"), "Parameter has linked attributes but it lacks an owner object.") : Return GH_ParamKind.unknown
-                    Dim ownerComponent As IGH_Component = toplevelObject.Owner
+                    If Not TypeOf toplevelObject.DocObject Is IGH_Component Then ASSERT_Util.ASSERT(New Guid("{66E2AAF4-9566-4ea6-8F65-C6CFCDCA1052}"), "Parameter has linked attributes but it lacks an owner object.") : Return GH_ParamKind.unknown
+                    Dim ownerComponent As IGH_Component = toplevelObject.DocObject
                     ' Input and output are told apart only by which of the owner's parameter lists
                     ' holds this instance.
                     If ownerComponent.Params.IsInputParam(Me) Then m_kind = GH_ParamKind.input : Return m_kind
@@ -234,7 +234,7 @@ Namespace Grasshopper.Kernel
                 Return GH_ParamKind.unknown
             End Get
         End Property
-        Public Property [Optional]() As Boolean
+        Public Property [Optional]() As Boolean Implements IGH_Param.Optional
             Get
                 Return m_optional
             End Get
@@ -512,7 +512,7 @@ Namespace Grasshopper.Kernel
             Return Nothing
         End Function
         ''' <summary>Tags that show the state of this parameter on the canvas.</summary>
-        Public Overridable ReadOnly Property StateTags() As GH_StateTagList
+        Public Overridable ReadOnly Property StateTags() As GH_StateTagList Implements IGH_Param.StateTags
             Get
                 Return New GH_StateTagList()
             End Get
@@ -526,7 +526,7 @@ Namespace Grasshopper.Kernel
         End Sub
 #End Region
 #Region "General Data-Content Accessors"
-        Public Overridable ReadOnly Property TypeName() As String
+        Public Overridable ReadOnly Property TypeName() As String Implements IGH_Param.TypeName
             Get
                 ' The first non-null item names the type. With no data, or only nulls, a fresh
                 ' default instance of T gives the name.
@@ -536,6 +536,137 @@ Namespace Grasshopper.Kernel
                 Return Me.InstantiateT.TypeName
             End Get
         End Property
+#End Region
+#Region "Data mapping, wire display and preview"
+        Protected m_graft As Boolean = False
+        Protected m_reverse As Boolean = False
+        Protected m_simplify As Boolean = False
+        Protected m_wireDisplay As GH_ParamWireDisplay = GH_ParamWireDisplay.default
+
+        ''' <summary>
+        ''' Gets or sets how collected data is restructured: flattened into one list, or grafted
+        ''' so every item gets a branch of its own. Flatten is the same switch as FlattenData.
+        ''' </summary>
+        Public Property DataMapping() As GH_DataMapping Implements IGH_Param.DataMapping
+            Get
+                If m_flat Then Return GH_DataMapping.Flatten
+                If m_graft Then Return GH_DataMapping.Graft
+                Return GH_DataMapping.None
+            End Get
+            Set(ByVal value As GH_DataMapping)
+                m_flat = (value = GH_DataMapping.Flatten)
+                m_graft = (value = GH_DataMapping.Graft)
+            End Set
+        End Property
+        ''' <summary>
+        ''' Gets or sets whether the items of every collected list are put in reverse order.
+        ''' </summary>
+        Public Property Reverse() As Boolean Implements IGH_Param.Reverse
+            Get
+                Return m_reverse
+            End Get
+            Set(ByVal value As Boolean)
+                m_reverse = value
+            End Set
+        End Property
+        ''' <summary>
+        ''' Gets or sets whether the paths of collected data lose the parts all branches share.
+        ''' </summary>
+        Public Property Simplify() As Boolean Implements IGH_Param.Simplify
+            Get
+                Return m_simplify
+            End Get
+            Set(ByVal value As Boolean)
+                m_simplify = value
+            End Set
+        End Property
+        ''' <summary>
+        ''' Gets or sets how the wires coming into this parameter are drawn.
+        ''' </summary>
+        Public Property WireDisplay() As GH_ParamWireDisplay Implements IGH_Param.WireDisplay
+            Get
+                Return m_wireDisplay
+            End Get
+            Set(ByVal value As GH_ParamWireDisplay)
+                m_wireDisplay = value
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' Applies graft, simplify and reverse to freshly collected data, in that order, after
+        ''' the flattening done by CollectData.
+        ''' </summary>
+        Private Sub ApplyDataMapping()
+            If m_graft Then m_data = m_data.ShallowDuplicate() : m_data.Graft(Kernel.Data.GH_GraftMode.GraftAll)
+            If m_simplify Then m_data = m_data.ShallowDuplicate() : m_data.Simplify(Kernel.Data.GH_SimplificationMode.CollapseAllOverlaps)
+            If m_reverse Then m_data = m_data.ShallowDuplicate() : m_data.Reverse()
+        End Sub
+
+        ''' <summary>
+        ''' Replaces a source by another in the same place; nothing happens when the old one is
+        ''' not a source.
+        ''' </summary>
+        Public Sub ReplaceSource(ByVal oldSource As IGH_Param, ByVal newSource As IGH_Param) Implements IGH_Param.ReplaceSource
+            Dim index As Integer = m_Sources.IndexOf(oldSource)
+            If index < 0 Then Return
+            RemoveSource(oldSource)
+            AddSource(newSource, index)
+        End Sub
+        Public Sub ReplaceSource(ByVal oldSourceId As Guid, ByVal newSource As IGH_Param) Implements IGH_Param.ReplaceSource
+            Dim oldSource As IGH_Param = m_Sources.Find(Function(p) p.InstanceGuid = oldSourceId)
+            If oldSource IsNot Nothing Then ReplaceSource(oldSource, newSource)
+        End Sub
+
+        ''' <summary>
+        ''' Adds every item of a tree to the volatile data, under the same paths.
+        ''' </summary>
+        Public Function AddVolatileDataTree(ByVal tree As Kernel.Data.IGH_Structure) As Boolean Implements IGH_Param.AddVolatileDataTree
+            If tree Is Nothing Then Return False
+            Dim success As Boolean = True
+            For p As Integer = 0 To tree.PathCount - 1
+                If Not AddVolatileDataList(tree.Paths(p), tree.Branch(p)) Then success = False
+            Next
+            Return success
+        End Function
+
+        ''' <summary>
+        ''' Sets new attributes for this parameter.
+        ''' </summary>
+        Public Sub UpdateAttributes(ByVal attributes As IGH_Attributes) Implements IGH_Param.UpdateAttributes
+            Me.Attributes = attributes
+        End Sub
+
+        ''' <summary>
+        ''' The union of the clipping boxes of all previewable data.
+        ''' </summary>
+        Protected Function Preview_ComputeClippingBox() As Rhino.Geometry.BoundingBox
+            Dim box As Rhino.Geometry.BoundingBox = Rhino.Geometry.BoundingBox.Empty
+            For Each item As IGH_Goo In m_data.AllData(True)
+                Dim data As IGH_PreviewData = TryCast(item, IGH_PreviewData)
+                If data IsNot Nothing Then box.Union(data.ClippingBox)
+            Next
+            Return box
+        End Function
+        ''' <summary>
+        ''' Draws the wires of all previewable data, in the selected colour when selected.
+        ''' </summary>
+        Protected Sub Preview_DrawWires(ByVal args As IGH_PreviewArgs)
+            Dim wireArgs As New GH_PreviewWireArgs(args, Attributes IsNot Nothing AndAlso Attributes.Selected, True)
+            For Each item As IGH_Goo In m_data.AllData(True)
+                Dim data As IGH_PreviewData = TryCast(item, IGH_PreviewData)
+                If data IsNot Nothing Then data.DrawViewportWires(wireArgs)
+            Next
+        End Sub
+        ''' <summary>
+        ''' Draws the shaded meshes of all previewable data.
+        ''' </summary>
+        Protected Sub Preview_DrawMeshes(ByVal args As IGH_PreviewArgs)
+            Dim meshArgs As New GH_PreviewMeshArgs(args, Attributes IsNot Nothing AndAlso Attributes.Selected, True)
+            For Each item As IGH_Goo In m_data.AllData(True)
+                Dim data As IGH_PreviewData = TryCast(item, IGH_PreviewData)
+                If data IsNot Nothing Then data.DrawViewportMeshes(meshArgs)
+            Next
+        End Sub
 #End Region
 #Region "Pick On & Survival"
         Public NotOverridable Overrides Sub CollectData()
@@ -558,7 +689,7 @@ Namespace Grasshopper.Kernel
                 Case GH_ParamKind.output
                     ' An output is filled by its owner component, so collecting it means running
                     ' the owner's collect and compute steps.
-                    Dim attr As IGH_DocumentObject = MyBase.m_Attributes.GetTopLevel.Owner
+                    Dim attr As IGH_DocumentObject = MyBase.m_Attributes.GetTopLevel.DocObject
                     If TypeOf attr Is IGH_ActiveObject Then
                         Dim aO As IGH_ActiveObject = attr
                         aO.CollectData()
@@ -594,6 +725,7 @@ Namespace Grasshopper.Kernel
                 ' flattened in place. It runs only after a non-empty (or optional) collection, so
                 ' data from sources and from CollectVolatileData_Custom are flattened alike.
                 If FlattenData Then m_data = m_data.ShallowDuplicate() : m_data.Flatten()
+                ApplyDataMapping()
                 Phase = GH_SolutionPhase.Computed
             End If
         End Sub
@@ -609,7 +741,7 @@ Namespace Grasshopper.Kernel
             If Not Me.Attributes Is Nothing Then
                 Select Case Kind()
                     Case GH_ParamKind.input
-                        Dim ownerObject As IGH_DocumentObject = Me.Attributes.GetTopLevel.Owner
+                        Dim ownerObject As IGH_DocumentObject = Me.Attributes.GetTopLevel.DocObject
                         If TypeOf ownerObject Is IGH_ActiveObject Then DirectCast(ownerObject, IGH_ActiveObject).ExpireSolution(False)
                 End Select
             End If
@@ -693,6 +825,10 @@ Namespace Grasshopper.Kernel
             End Select
             writer.SetInt32("SourceCount", Me.SourceCount)
             If Me.FlattenData Then writer.SetBoolean("Flat", Me.FlattenData)
+            If m_graft Then writer.SetInt32("Mapping", CInt(GH_DataMapping.Graft))
+            If m_reverse Then writer.SetBoolean("Reverse", True)
+            If m_simplify Then writer.SetBoolean("Simplify", True)
+            If m_wireDisplay <> GH_ParamWireDisplay.default Then writer.SetInt32("WireDisplay", CInt(m_wireDisplay))
             ' Sources are saved as indexed guids in source order, and Read restores them in that
             ' order.
             For s As Integer = 0 To Me.SourceCount - 1
@@ -707,6 +843,11 @@ Namespace Grasshopper.Kernel
             Me.Access = GH_ParamAccess.item
             Me.FlattenData = False
             If reader.ItemExists("Flat") Then Me.FlattenData = reader.GetBoolean("Flat")
+            m_graft = reader.ItemExists("Mapping") AndAlso reader.GetInt32("Mapping") = CInt(GH_DataMapping.Graft)
+            m_reverse = reader.ItemExists("Reverse") AndAlso reader.GetBoolean("Reverse")
+            m_simplify = reader.ItemExists("Simplify") AndAlso reader.GetBoolean("Simplify")
+            m_wireDisplay = GH_ParamWireDisplay.default
+            If reader.ItemExists("WireDisplay") Then m_wireDisplay = CType(reader.GetInt32("WireDisplay"), GH_ParamWireDisplay)
             If reader.ItemExists("Access") Then
                 Select Case reader.GetInt32("Access")
                     Case 1 : Me.Access = GH_ParamAccess.list

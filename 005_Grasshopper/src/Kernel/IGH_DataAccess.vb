@@ -15,13 +15,15 @@ Namespace Grasshopper.Kernel
     ''' <summary>Stops placeholders being written for outputs that get no data in this iteration.</summary>
     Sub DisableGapLogic()
     Sub DisableGapLogic(ByVal index As Integer)
+    '''<summary>Path that output index writes to in this iteration.</summary>
+    ReadOnly Property ParameterTargetPath(ByVal index As Integer) As GH_Path
 
     Function GetData(Of T)(ByVal name As String, ByRef destination As T) As Boolean
     Function GetData(Of T)(ByVal index As Integer, ByRef destination As T) As Boolean
     Function GetDataList(Of T)(ByVal name As String, ByVal list As List(Of T)) As Boolean
     Function GetDataList(Of T)(ByVal index As Integer, ByVal list As List(Of T)) As Boolean
-    Function GetDataTree(Of T As IGH_Goo)(ByVal name As String, ByRef tree As GH_Structure(Of T)) As Boolean
-    Function GetDataTree(Of T As IGH_Goo)(ByVal index As Integer, ByRef tree As GH_Structure(Of T)) As Boolean
+    Function GetDataTree(Of T As IGH_Goo)(ByVal name As String, <System.Runtime.InteropServices.Out()> ByRef tree As GH_Structure(Of T)) As Boolean
+    Function GetDataTree(Of T As IGH_Goo)(ByVal index As Integer, <System.Runtime.InteropServices.Out()> ByRef tree As GH_Structure(Of T)) As Boolean
 
     Function SetData(ByVal paramName As String, ByVal data As Object) As Boolean
     Function SetData(ByVal paramIndex As Integer, ByVal data As Object) As Boolean

@@ -69,11 +69,29 @@ Namespace Grasshopper.Kernel
 
     ReadOnly Property Kind() As GH_ParamKind
 
+    Property [Optional]() As Boolean
+
+    ReadOnly Property TypeName() As String
+
+    ReadOnly Property StateTags() As GH_StateTagList
+
     Property Access() As GH_ParamAccess
 
     ReadOnly Property VolatileDataCount() As Integer
 
     ReadOnly Property VolatileData() As Kernel.Data.IGH_Structure
+    ''' <summary>Gets or sets how collected data is restructured.</summary>
+    Property DataMapping() As GH_DataMapping
+    ''' <summary>Gets or sets whether collected lists are reversed.</summary>
+    Property Reverse() As Boolean
+    ''' <summary>Gets or sets whether collected paths are simplified.</summary>
+    Property Simplify() As Boolean
+    ''' <summary>Gets or sets how incoming wires are drawn.</summary>
+    Property WireDisplay() As GH_ParamWireDisplay
+    Sub ReplaceSource(ByVal oldSource As IGH_Param, ByVal newSource As IGH_Param)
+    Sub ReplaceSource(ByVal oldSourceId As Guid, ByVal newSource As IGH_Param)
+    Function AddVolatileDataTree(ByVal tree As Kernel.Data.IGH_Structure) As Boolean
+    Sub UpdateAttributes(ByVal attributes As IGH_Attributes)
 
   End Interface
 

@@ -226,6 +226,28 @@ ShowEditorNow:
     Instances.SetDocumentEditor(Nothing)
   End Sub
 
+  ''' <summary>
+  ''' Shows the package store test dialog.
+  ''' </summary>
+  Public Function Run_GrasshopperAppStore() As Boolean
+    Using dlg As New GUI.GH_AppStoreTestDialog()
+      dlg.ShowDialog(Win32.MainRhinoWindow)
+    End Using
+    Return True
+  End Function
+  ''' <summary>
+  ''' Shows the browser of the project-sharing library, when that library is loaded.
+  ''' </summary>
+  Public Function Run_GrasshopperSwarm() As Boolean
+    For Each assembly As Reflection.Assembly In AppDomain.CurrentDomain.GetAssemblies()
+      Dim browser As Type = assembly.GetType("TheSwarm.SwarmBrowser", False)
+      If browser Is Nothing OrElse Not GetType(Form).IsAssignableFrom(browser) Then Continue For
+      DirectCast(Activator.CreateInstance(browser), Form).Show(Win32.MainRhinoWindow)
+      Return True
+    Next
+    RhinoApp.WriteLine("The project-sharing library is not loaded.")
+    Return False
+  End Function
   Public Function Run_GrasshopperDeveloperSettings() As Boolean
     Dim dialog As New GUI.GH_DeveloperSettings
 

@@ -414,5 +414,34 @@ Public NotInheritable Class GH_PluginUtil
 
   End Sub
 
+#Region " Icon-file extensions "
+  ''' <summary>
+  ''' Registers the icons of the .gha, .gh and .ghx file types, taken from the Icons folder next
+  ''' to this assembly.
+  ''' </summary>
+  Public Shared Sub RegisterGrasshopperExtensions()
+    Dim iconfolder As String = Path.Combine(Path.GetDirectoryName(GetType(GH_PluginUtil).Assembly.Location), "Icons")
+    RegisterExtension(".gha", "Grasshopper Assembly", Path.Combine(iconfolder, "GH_Assembly.ico"))
+    RegisterExtension(".gh", "Grasshopper Binary Document", Path.Combine(iconfolder, "GH_Binary.ico"))
+    RegisterExtension(".ghx", "Grasshopper Xml Document", Path.Combine(iconfolder, "GH_Xml.ico"))
+  End Sub
+  ''' <summary>
+  ''' Maps the extension to a class key named after the description and sets that key's
+  ''' DefaultIcon. Nothing is written when the icon file is missing, and registry errors, such as
+  ''' lacking write access, are swallowed.
+  ''' </summary>
+  Private Shared Sub RegisterExtension(ByVal iExtension As String, ByVal iDescription As String, ByVal iIconPath As String)
+    Try
+      If Not File.Exists(iIconPath) Then Exit Sub
+      Dim maingroup As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.ClassesRoot.CreateSubKey(iExtension)
+      maingroup.SetValue(Nothing, iDescription)
+      maingroup = Microsoft.Win32.Registry.ClassesRoot.CreateSubKey(iDescription)
+      maingroup.SetValue(Nothing, iDescription)
+      maingroup.CreateSubKey("DefaultIcon").SetValue(Nothing, iIconPath)
+    Catch ex As Exception
+    End Try
+  End Sub
+#End Region
+
 End Class
 End Namespace

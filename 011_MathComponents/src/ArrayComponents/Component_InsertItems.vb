@@ -39,7 +39,7 @@ Public Class Component_InsertItems
         pManager.Register_GenericParam("Item", "I", "Items to insert. If no items are supplied, nulls will be inserted.", GH_ParamAccess.list)
         pManager.Register_IntegerParam("Indices", "i", "Insertion index for each item", GH_ParamAccess.list)
         pManager.Register_BooleanParam("Wrap", "W", "If true, indices will be wrapped", False)
-        pManager.Item(1).Optional = True
+        pManager.Param(1).Optional = True
     End Sub
 
     Protected Overrides Sub RegisterOutputParams(ByVal pManager As GH_Component.GH_OutputParamManager)

@@ -64,7 +64,7 @@ Public Class Component_ColourAddition_OBSOLETE
 
         'Build the Colour
         Dim col As System.Drawing.Color = ColourUtil.ColourFromARGB( _
-            Ai, Ri, Gi, Bi)
+            Ai, Ri, Gi, Bi).Value
 
         'Output the colour...
         DA.SetData(0, col)

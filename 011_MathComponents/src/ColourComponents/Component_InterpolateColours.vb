@@ -68,7 +68,7 @@ Public Class Component_InterpolateColours
         Dim Bi As Integer = CInt(Ba + factor.Value * (Bb - Ba))
 
         Dim col As System.Drawing.Color = ColourUtil.ColourFromARGB( _
-            Ai, Ri, Gi, Bi)
+            Ai, Ri, Gi, Bi).Value
 
         'Output the colour...
         DA.SetData(0, col)

@@ -60,11 +60,11 @@ Namespace EquationComponents
                 Select Case gv.Type
                     ' Only these result types reach the output. Null and Unset raise an error, and
                     ' any other type falls through with no output and no message.
-                    Case GH_VariantType.Number, GH_VariantType.Point, GH_VariantType.Vector, GH_VariantType.Domain, GH_VariantType.Integer, GH_VariantType.BoundingBox, GH_VariantType.Text
+                    Case GH_VariantType.[double], GH_VariantType.point, GH_VariantType.int, GH_VariantType.[string]
                         DA.SetData(0, gv.ToGoo)
                     Case GH_VariantType.Null
                         AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Expression returned a NULL value")
-                    Case GH_VariantType.Unset
+                    Case GH_VariantType.unknown
                         AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Expression returned an UNKNOWN value")
                 End Select
 
@@ -169,11 +169,11 @@ Namespace EquationComponents
                 End If
 
                 Select Case gv.Type
-                    Case GH_VariantType.Number, GH_VariantType.Point, GH_VariantType.Vector, GH_VariantType.Domain, GH_VariantType.Integer, GH_VariantType.BoundingBox, GH_VariantType.Text
+                    Case GH_VariantType.[double], GH_VariantType.point, GH_VariantType.int, GH_VariantType.[string]
                         DA.SetData(0, gv.ToGoo)
                     Case GH_VariantType.Null
                         AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Expression returned a NULL value")
-                    Case GH_VariantType.Unset
+                    Case GH_VariantType.unknown
                         AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Expression returned an UNKNOWN value")
                 End Select
 

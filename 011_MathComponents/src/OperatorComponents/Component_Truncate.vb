@@ -65,7 +65,7 @@ Public Class Component_Truncate
                     Dim pExp As GH_Variant = GH_Convert.ParseExpression(Values(i).QC_Text, True)
                     Select Case pExp.Type
                         Case GH_VariantType.int : Values(i) = New GH_Integer(pExp._Int)
-                        Case GH_VariantType.dbl : Values(i) = New GH_Number(pExp._Double)
+                        Case GH_VariantType.[double] : Values(i) = New GH_Number(pExp._Double)
                         Case Else : GoTo FailType
                     End Select
                     GoTo IdentifyI

@@ -599,7 +599,7 @@ Namespace OperatorComponents
                             _obj(i) = New GH_Number(result._Double)
                         Case GH_VariantType.int
                             _obj(i) = New GH_Integer(result._Int)
-                        Case GH_VariantType.vector
+                        Case GH_VariantType.point
                             _obj(i) = New GH_Vector(result._Vector)
                     End Select
 

@@ -71,7 +71,7 @@ Namespace OperatorComponents
                         Case GH_QuickCastType.num : DA.SetData(0, NumNum(A.QC_Num, B.QC_Num))
                         ' Any integer or number paired with a complex value is promoted through
                         ' QC_Complex and handled by CpxCpx.
-                        Case GH_QuickCastType.cpx : DA.SetData(0, CpxCpx(A.QC_Complex, B.QC_Complex))
+                        Case GH_QuickCastType.complex : DA.SetData(0, CpxCpx(A.QC_Complex, B.QC_Complex))
                         ' QC_Int is passed into the Double parameter of NumPt, NumVec and NumCol.
                         Case GH_QuickCastType.pt : DA.SetData(0, NumPt(A.QC_Int, B.QC_Pt))
                         Case GH_QuickCastType.vec : DA.SetData(0, NumVec(A.QC_Int, B.QC_Vec))
@@ -82,16 +82,16 @@ Namespace OperatorComponents
                     Select Case B.QC_Type
                         Case GH_QuickCastType.bool, GH_QuickCastType.int : DA.SetData(0, NumNum(A.QC_Num, B.QC_Int))
                         Case GH_QuickCastType.num : DA.SetData(0, NumNum(A.QC_Num, B.QC_Num))
-                        Case GH_QuickCastType.cpx : DA.SetData(0, CpxCpx(A.QC_Complex, B.QC_Complex))
+                        Case GH_QuickCastType.complex : DA.SetData(0, CpxCpx(A.QC_Complex, B.QC_Complex))
                         Case GH_QuickCastType.pt : DA.SetData(0, NumPt(A.QC_Num, B.QC_Pt))
                         Case GH_QuickCastType.vec : DA.SetData(0, NumVec(A.QC_Num, B.QC_Vec))
                         Case GH_QuickCastType.col : DA.SetData(0, NumCol(A.QC_Num, B.QC_Col))
                     End Select
-                Case GH_QuickCastType.cpx
+                Case GH_QuickCastType.complex
                     Select Case B.QC_Type
                         Case GH_QuickCastType.bool, GH_QuickCastType.int : DA.SetData(0, CpxCpx(A.QC_Complex, B.QC_Complex))
                         Case GH_QuickCastType.num : DA.SetData(0, CpxCpx(A.QC_Complex, B.QC_Complex))
-                        Case GH_QuickCastType.cpx : DA.SetData(0, CpxCpx(A.QC_Complex, B.QC_Complex))
+                        Case GH_QuickCastType.complex : DA.SetData(0, CpxCpx(A.QC_Complex, B.QC_Complex))
                         ' These pairs are rejected here, before any overridable method is reached,
                         ' so a subclass cannot add support for them by overriding.
                         Case GH_QuickCastType.pt : AddRuntimeMessage(GH_RuntimeMessageLevel.Error, Name + " is not defined for [Complex] and [Point]")
@@ -103,7 +103,7 @@ Namespace OperatorComponents
                     Select Case B.QC_Type
                         Case GH_QuickCastType.bool, GH_QuickCastType.int : DA.SetData(0, PtNum(A.QC_Pt, B.QC_Int))
                         Case GH_QuickCastType.num : DA.SetData(0, PtNum(A.QC_Pt, B.QC_Num))
-                        Case GH_QuickCastType.cpx : AddRuntimeMessage(GH_RuntimeMessageLevel.Error, Name + " is not defined for [Point] and [Complex]")
+                        Case GH_QuickCastType.complex : AddRuntimeMessage(GH_RuntimeMessageLevel.Error, Name + " is not defined for [Point] and [Complex]")
                         Case GH_QuickCastType.pt : DA.SetData(0, PtPt(A.QC_Pt, B.QC_Pt))
                         Case GH_QuickCastType.vec : DA.SetData(0, PtVec(A.QC_Pt, B.QC_Vec))
                         Case GH_QuickCastType.col : DA.SetData(0, ColCol(A.QC_Col, B.QC_Col))
@@ -112,7 +112,7 @@ Namespace OperatorComponents
                     Select Case B.QC_Type
                         Case GH_QuickCastType.bool, GH_QuickCastType.int : DA.SetData(0, VecNum(A.QC_Vec, B.QC_Int))
                         Case GH_QuickCastType.num : DA.SetData(0, VecNum(A.QC_Vec, B.QC_Num))
-                        Case GH_QuickCastType.cpx : AddRuntimeMessage(GH_RuntimeMessageLevel.Error, Name + " is not defined for [Vector] and [Complex]")
+                        Case GH_QuickCastType.complex : AddRuntimeMessage(GH_RuntimeMessageLevel.Error, Name + " is not defined for [Vector] and [Complex]")
                         Case GH_QuickCastType.pt : DA.SetData(0, VecPt(A.QC_Vec, B.QC_Pt))
                         Case GH_QuickCastType.vec : DA.SetData(0, VecVec(A.QC_Vec, B.QC_Vec))
                         Case GH_QuickCastType.col : DA.SetData(0, ColCol(A.QC_Col, B.QC_Col))
@@ -121,7 +121,7 @@ Namespace OperatorComponents
                     Select Case B.QC_Type
                         Case GH_QuickCastType.bool, GH_QuickCastType.int : DA.SetData(0, ColNum(A.QC_Col, B.QC_Int))
                         Case GH_QuickCastType.num : DA.SetData(0, ColNum(A.QC_Col, B.QC_Num))
-                        Case GH_QuickCastType.cpx : AddRuntimeMessage(GH_RuntimeMessageLevel.Error, Name + " is not defined for [Color] and [Complex]")
+                        Case GH_QuickCastType.complex : AddRuntimeMessage(GH_RuntimeMessageLevel.Error, Name + " is not defined for [Color] and [Complex]")
                         Case GH_QuickCastType.pt : DA.SetData(0, ColCol(A.QC_Col, B.QC_Col))
                         Case GH_QuickCastType.vec : DA.SetData(0, ColCol(A.QC_Col, B.QC_Col))
                         Case GH_QuickCastType.col : DA.SetData(0, ColCol(A.QC_Col, B.QC_Col))
@@ -140,15 +140,15 @@ Namespace OperatorComponents
             If v Is Nothing Then Return Nothing
 
             Select Case v.Type
-                Case GH_VariantType.unset : Return Nothing
+                Case GH_VariantType.[null] : Return Nothing
                 Case GH_VariantType.bool : Return New GH_Boolean(v._Bool)
                 Case GH_VariantType.int : Return New GH_Integer(v._Int)
-                Case GH_VariantType.num : Return New GH_Number(v._Double)
-                Case GH_VariantType.cpx : Return New GH_ComplexNumber(v._Complex)
+                Case GH_VariantType.[double] : Return New GH_Number(v._Double)
+                Case GH_VariantType.complex : Return New GH_ComplexNumber(v._Complex)
                 ' A text result is evaluated again, so a string that itself holds an expression is
                 ' unwrapped until a non-text value comes out.
-                Case GH_VariantType.text : Return StringToQC(v._String)
-                Case GH_VariantType.pt : Return New GH_Point(v._Point)
+                Case GH_VariantType.[string] : Return StringToQC(v._String)
+                Case GH_VariantType.point : Return New GH_Point(v._Point)
                 ' A plane is reduced to its origin, so its orientation is dropped.
                 Case GH_VariantType.plane : Return New GH_Point(v._Plane.Origin)
                 ' Every other variant type returns Nothing, and the caller reports that as a

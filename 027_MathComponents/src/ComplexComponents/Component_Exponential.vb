@@ -12,7 +12,7 @@ Namespace ComplexComponents
       MyBase.New("Exponential", "Exp", "Compute the exponential of a complex number.", "Complex", "Polynomials")
     End Sub
 
-    Protected Overrides Function PerformOperation(ByVal x As GH_Complex) As GH_Complex
+    Protected Overrides Function PerformOperation(ByVal x As Complex) As Complex
       Return x.Exponential()
     End Function
 
@@ -22,7 +22,7 @@ Namespace ComplexComponents
       End Get
     End Property
 
-    Protected Overrides ReadOnly Property Internal_Icon_24x24() As System.Drawing.Bitmap
+    Protected Overrides ReadOnly Property Icon() As System.Drawing.Bitmap
       Get
         Return My.Resources.Default_24x24_ComplexExponent
       End Get

@@ -4,7 +4,7 @@ Imports Grasshopper.Kernel.Types
 Namespace ComplexComponents
   ''' <summary>
   ''' Every nonzero complex number has two square roots; for -4 they are 2i and -2i. The result is
-  ''' whichever one GH_Complex.SquareRoot returns.
+  ''' whichever one Complex.SquareRoot returns.
   ''' </summary>
   Public Class Component_SquareRoot
     Inherits AbstractComplexFunction
@@ -13,7 +13,7 @@ Namespace ComplexComponents
       MyBase.New("Square Root", "Sqrt", "Compute the square-root of a complex number.", "Complex", "Polynomials")
     End Sub
 
-    Protected Overrides Function PerformOperation(ByVal x As GH_Complex) As GH_Complex
+    Protected Overrides Function PerformOperation(ByVal x As Complex) As Complex
       Return x.SquareRoot()
     End Function
 
@@ -23,7 +23,7 @@ Namespace ComplexComponents
       End Get
     End Property
 
-    Protected Overrides ReadOnly Property Internal_Icon_24x24() As System.Drawing.Bitmap
+    Protected Overrides ReadOnly Property Icon() As System.Drawing.Bitmap
       Get
         Return My.Resources.Default_24x24_ComplexSquareRoot
       End Get

@@ -242,9 +242,9 @@ Namespace EquationComponents
           parser.AddVariableEx(Params.Input(iInput).NickName, values(iInput))
         Next
         Dim val As Grasshopper.Kernel.Expressions.GH_Variant = parser.Evaluate(m_queue)
-        ' A Void result clears the output and adds a Remark listing the inputs; for inputs 1 and 2
+        ' A null result clears the output and adds a Remark listing the inputs; for inputs 1 and 2
         ' the text " 1, 2," is trimmed to " 1, 2".
-        If (val.Type = Grasshopper.Kernel.Expressions.GH_VariantType.Void) Then
+        If (val.Type = Grasshopper.Kernel.Expressions.GH_VariantType.[null]) Then
           Dim args As String = ""
           For Each element As Grasshopper.Kernel.Expressions.GH_Variant In values
             args += String.Format(" {0},", element.ToString())

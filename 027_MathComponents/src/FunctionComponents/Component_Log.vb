@@ -16,7 +16,7 @@ Namespace FunctionComponents
     Protected Overrides Function PerformOperation(ByVal x As Double) As Double
       Return System.Math.Log10(x)
     End Function
-    Protected Overrides ReadOnly Property Internal_Icon_24x24() As System.Drawing.Bitmap
+    Protected Overrides ReadOnly Property Icon() As System.Drawing.Bitmap
       Get
         Return My.Resources.Default_24x24_Log
       End Get
@@ -43,7 +43,7 @@ Namespace FunctionComponents
       Return System.Math.Log(x)
     End Function
 
-    Protected Overrides ReadOnly Property Internal_Icon_24x24() As System.Drawing.Bitmap
+    Protected Overrides ReadOnly Property Icon() As System.Drawing.Bitmap
       Get
         Return My.Resources.Default_24x24_Ln
       End Get
@@ -70,7 +70,7 @@ Namespace FunctionComponents
       Return Math.E ^ x
     End Function
 
-    Protected Overrides ReadOnly Property Internal_Icon_24x24() As System.Drawing.Bitmap
+    Protected Overrides ReadOnly Property Icon() As System.Drawing.Bitmap
       Get
         Return My.Resources.Default_24x24_Emacht
       End Get
@@ -95,7 +95,7 @@ Namespace FunctionComponents
     Protected Overrides Function PerformOperation(ByVal x As Double) As Double
       Return 2.0 ^ x
     End Function
-    Protected Overrides ReadOnly Property Internal_Icon_24x24() As System.Drawing.Bitmap
+    Protected Overrides ReadOnly Property Icon() As System.Drawing.Bitmap
       Get
         Return My.Resources.Default_24x24_TweeMacht
       End Get
@@ -120,7 +120,7 @@ Namespace FunctionComponents
     Protected Overrides Function PerformOperation(ByVal x As Double) As Double
       Return 10.0 ^ x
     End Function
-    Protected Overrides ReadOnly Property Internal_Icon_24x24() As System.Drawing.Bitmap
+    Protected Overrides ReadOnly Property Icon() As System.Drawing.Bitmap
       Get
         Return My.Resources.Default_24x24_TienMacht
       End Get
@@ -151,7 +151,7 @@ Namespace FunctionComponents
         Return GH_Exposure.secondary
       End Get
     End Property
-    Protected Overrides ReadOnly Property Internal_Icon_24x24() As System.Drawing.Bitmap
+    Protected Overrides ReadOnly Property Icon() As System.Drawing.Bitmap
       Get
         Return My.Resources.Default_24x24_Sin
       End Get

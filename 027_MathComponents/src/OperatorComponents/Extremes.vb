@@ -81,7 +81,7 @@ Namespace OperatorComponents
                     Case GH_QuickCastType.int
                     Case GH_QuickCastType.num
                     Case GH_QuickCastType.text
-                    Case GH_QuickCastType.vector
+                    Case GH_QuickCastType.vec
                     ' Any other type ends the iteration with both outputs unset.
                     Case Else
                         AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Only booleans, integers, numbers and vectors can be handled by this component")
@@ -161,7 +161,7 @@ Namespace OperatorComponents
                     DA.SetData(0, a)
                     DA.SetData(1, b)
 
-                Case GH_QuickCastType.vector
+                Case GH_QuickCastType.vec
                     Dim a As Vector3d = data(0).QC_Vec
                     Dim b As Vector3d = data(0).QC_Vec
                     For i As Integer = 1 To data.Count - 1

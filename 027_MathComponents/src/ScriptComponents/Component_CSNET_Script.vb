@@ -218,7 +218,7 @@ Namespace ScriptComponents
         ElseIf Params.Input(i).Access = GH_ParamAccess.item Then
           strLine = My.Resources.CS_InputParam_Template
         Else
-          Global_Proc.ASSERT(New Guid("{A19D1222-F009-46c6-8DB4-70390DF4D1C4}"), "Invalid Parameter Access flag. Source code generation failed.")
+          ASSERT_Util.ASSERT(New Guid("{A19D1222-F009-46c6-8DB4-70390DF4D1C4}"), "Invalid Parameter Access flag. Source code generation failed.")
           Return String.Empty
         End If
 
@@ -227,7 +227,7 @@ Namespace ScriptComponents
         strLine = strLine.Replace("{C62D29C7-F213}", tParamType)
         ' The index ties the generated line to Params.Input(i), so it must follow the input order.
         strLine = strLine.Replace("{C9474A41-931A}", intParamIndex.ToString())
-        sb.Append(strLine & Global_Proc.lf)
+        sb.Append(strLine & ASSERT_Util.lf)
       Next
       Return sb.ToString()
     End Function

@@ -114,8 +114,8 @@ Namespace ScriptComponents
     End Function
 
     Protected Function DestroyInputArgument(ByVal index As Integer) As Boolean
-      If (index <= 0) Then Global_Proc.ASSERT(New Guid("{FBA9AB9D-5EDC-452a-8920-E7A0794DEF00}"), "Parameter index too low.")
-      If (index >= Params.Input.Count) Then Global_Proc.ASSERT(New Guid("{4D48A05A-3D94-471e-AD00-4AB12C28880D}"), "Parameter index too high.")
+      If (index <= 0) Then ASSERT_Util.ASSERT(New Guid("{FBA9AB9D-5EDC-452a-8920-E7A0794DEF00}"), "Parameter index too low.")
+      If (index >= Params.Input.Count) Then ASSERT_Util.ASSERT(New Guid("{4D48A05A-3D94-471e-AD00-4AB12C28880D}"), "Parameter index too high.")
 
       ' Unhook before removal; the matching AddHandler is in CreateInputArgument.
       RemoveHandler Params.Input(index).ParamEvent, AddressOf OnParamEvent
@@ -125,7 +125,7 @@ Namespace ScriptComponents
       Return True
     End Function
     Protected Function CreateInputArgument(ByVal index As Integer, ByVal name As String) As Boolean
-      If (index <= 0) Then Global_Proc.ASSERT(New Guid("{02AD13C5-796B-42ae-A262-7E4390599AAC}"), "Parameter index too low.")
+      If (index <= 0) Then ASSERT_Util.ASSERT(New Guid("{02AD13C5-796B-42ae-A262-7E4390599AAC}"), "Parameter index too low.")
 
       ' The clamp lets callers pass Integer.MaxValue to append at the end.
       index = Math.Min(index, Params.Input.Count)
@@ -147,8 +147,8 @@ Namespace ScriptComponents
     End Function
 
     Protected Function DestroyOutputArgument(ByVal index As Integer) As Boolean
-      If (index <= 0) Then Global_Proc.ASSERT(New Guid("{D309C82F-328F-41ce-8AF8-9F2E9AD4C607}"), "Parameter index too low.")
-      If (index >= Params.Output.Count) Then Global_Proc.ASSERT(New Guid("{5810AAFB-D6E4-403d-9C2A-73BF14C49D70}"), "Parameter index too high.")
+      If (index <= 0) Then ASSERT_Util.ASSERT(New Guid("{D309C82F-328F-41ce-8AF8-9F2E9AD4C607}"), "Parameter index too low.")
+      If (index >= Params.Output.Count) Then ASSERT_Util.ASSERT(New Guid("{5810AAFB-D6E4-403d-9C2A-73BF14C49D70}"), "Parameter index too high.")
 
       Params.Output(index).SeverAllConnections()
       Params.Output.RemoveAt(index)
@@ -156,7 +156,7 @@ Namespace ScriptComponents
       Return True
     End Function
     Protected Function CreateOutputArgument(ByVal index As Integer, ByVal name As String) As Boolean
-      If (index <= 0) Then Global_Proc.ASSERT(New Guid("{AFD696B5-E267-4c25-900C-1AB60CB3B3C4}"), "Parameter index too low.")
+      If (index <= 0) Then ASSERT_Util.ASSERT(New Guid("{AFD696B5-E267-4c25-900C-1AB60CB3B3C4}"), "Parameter index too low.")
 
       index = Math.Min(index, Params.Output.Count)
 
@@ -195,7 +195,7 @@ Namespace ScriptComponents
     ''' <summary>
     ''' Adds no custom menu items.
     ''' </summary>
-    Protected Overrides Sub Menu_AppendCustomComponentItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
+    Protected Overrides Sub AppendAdditionalComponentMenuItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
       'NOP
     End Sub
 

@@ -207,14 +207,14 @@ Public MustInherit Class Component_DotNET_GenericScript
         Next
 
         '--------------------------------------------------------------------
-        'Solve the component using the .External_RunScript method - here is 
+        'Solve the component using the .InvokeRunScript method - here is 
         'where we should pass back the values from the component with the 
         '.SetData method.
         '--------------------------------------------------------------------
         Try
             ' Exceptions from user code are caught so that they end up on the "out" stream and as
             ' a component error instead of escaping the solution.
-            Me.m_script_instance.External_RunScript(Me, values, DA)
+            Me.m_script_instance.InvokeRunScript(Me, Rhino.RhinoDoc.ActiveDoc, DA.Iteration, values, DA)
         Catch ex As System.Exception
             ' File line numbers are only present when debug symbols exist for the frame. Otherwise
             ' GetFileLineNumber returns 0.
@@ -482,6 +482,7 @@ Public MustInherit Class Component_DotNET_GenericScript
         compiler_params.ReferencedAssemblies.Add(Assembly.GetAssembly(GetType(Grasshopper.GH_InstanceServer)).Location)
         compiler_params.ReferencedAssemblies.Add(Assembly.GetAssembly(GetType(GH_IO.GH_ISerializable)).Location)
         compiler_params.ReferencedAssemblies.Add(Assembly.GetAssembly(GetType(RMA.OpenNURBS.IOn)).Location)
+        compiler_params.ReferencedAssemblies.Add(Assembly.GetAssembly(GetType(Rhino.RhinoDoc)).Location)
         compiler_params.ReferencedAssemblies.Add(Assembly.GetAssembly(GetType(Uri)).Location)
         compiler_params.ReferencedAssemblies.Add(Assembly.GetAssembly(GetType(System.Activator)).Location)
         compiler_params.ReferencedAssemblies.Add(Assembly.GetAssembly(GetType(XmlReader)).Location)
@@ -501,7 +502,7 @@ Public MustInherit Class Component_DotNET_GenericScript
                     compiler_params.ReferencedAssemblies.Add(assem_loc)
                 Catch ex As Exception
                     Dim assert_id As Guid = New Guid("")
-                    Grasshopper.Global_Proc.ASSERT(assert_id, "Referenced Assembly failed to load: " & assem_loc)
+                    Grasshopper.ASSERT_Util.ASSERT(assert_id, "Referenced Assembly failed to load: " & assem_loc)
                 End Try
 
             Next
@@ -527,7 +528,7 @@ Public MustInherit Class Component_DotNET_GenericScript
     '-----------------------------------------------------------------------------------------------
     'Editor Routines
     '-----------------------------------------------------------------------------------------------
-    Protected Overrides Sub Menu_AppendCustomComponentItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
+    Protected Overrides Sub AppendAdditionalComponentMenuItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
         Dim editor As ToolStripMenuItem = Menu_AppendGenericMenuItem(iMenu, "Edit Source…", AddressOf Me.Menu_EditClicked, Nothing, Nothing, True, False)
         editor.Font = New Font(editor.Font, FontStyle.Bold)
 
@@ -654,7 +655,7 @@ Public MustInherit Class Component_DotNET_GenericScript
         Dim full_source As String = CreateSource(Me.m_script)
         ' Split on line feeds only. TrimEnd then removes a trailing carriage return and spaces so
         ' that a tag at the end of a line still matches.
-        Dim lines As String() = full_source.Split(New String() {Grasshopper.Global_Proc.lf}, StringSplitOptions.None)
+        Dim lines As String() = full_source.Split(New String() {Grasshopper.ASSERT_Util.lf}, StringSplitOptions.None)
         Dim editable As Boolean = False
         Dim binary As Boolean = False
         ' Tag state machine. The first and third tags start an editable region, and the second and
@@ -706,7 +707,7 @@ Public MustInherit Class Component_DotNET_GenericScript
     End Sub
     Private Sub SourceCodeChanged(ByVal sender As ScriptEditor)
         RemoveHandler sender.SourceCodeChanged, AddressOf Me.SourceCodeChanged
-        Me.TriggerAutoSave(GH_AutoSaveTrigger.unknown)
+        Me.TriggerAutoSave(GH_AutoSaveTrigger.undefined)
 
         Dim m_script_source As String = sender.GetScriptCode()
         Dim additional_source As String = sender.GetAdditionalCode()
@@ -743,8 +744,8 @@ Public MustInherit Class Component_DotNET_GenericScript
         If reader.ChunkExists("InputCache") Then
             Dim input_parameters As New List(Of Grasshopper.Kernel.IGH_Param)
             input_parameters.Add(Me.Params.Output(0))
-            Me.Params.Output = input_parameters
-            Me.Params.Input = New List(Of Grasshopper.Kernel.IGH_Param)
+            Me.Params.Output.Clear() : Me.Params.Output.AddRange(input_parameters)
+            Me.Params.Input.Clear()
 
             Dim r1 As GH_IO.Serialization.GH_IReader = reader.FindChunk("InputCache")
             If Not r1 Is Nothing Then

@@ -601,7 +601,7 @@ Namespace ScriptComponents
     ''' <summary>
     ''' Left empty so no custom menu items, including editing, are offered.
     ''' </summary>
-    Protected Overrides Sub Menu_AppendCustomComponentItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
+    Protected Overrides Sub AppendAdditionalComponentMenuItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
       'Do not allow to execute
     End Sub
 

@@ -198,7 +198,7 @@ namespace IOComponents.ContentViewers
       return ViewCapture.CaptureToBitmap(CaptureSettings);
     }
 
-    Point PreviousMouseLocation
+    System.Drawing.Point PreviousMouseLocation
     { get; set; }
     /// <summary>
     /// The stored location is relative to the tile's top-left corner, the same space as the screen

@@ -212,37 +212,10 @@ namespace IOComponents.Contextual
 							? GH_Skin.palette_normal_selected
 							: GH_Skin.palette_normal_standard;
 
-						// Hidden point, line and geometry parameters use the hidden palette; a
-						// lock set afterwards overrides it.
-						if (base.Owner as GetPointParameter != null)
+						// Hidden previewable (point, line, geometry) parameters use the hidden
+						// palette; a lock set afterwards overrides it.
+						if (base.Owner is IGH_PreviewObject owner)
 						{
-							var owner = (GetPointParameter)base.Owner;
-							if (owner.Hidden == true && Selected == true)
-							{
-								style = GH_Skin.palette_hidden_selected;
-							}
-							else if (owner.Hidden == true && Selected == false)
-							{
-								style = GH_Skin.palette_hidden_standard;
-							}
-						}
-
-						if (base.Owner as GetLineParameter != null)
-						{
-							var owner = (GetLineParameter)base.Owner;
-							if (owner.Hidden == true && Selected == true)
-							{
-								style = GH_Skin.palette_hidden_selected;
-							}
-							else if (owner.Hidden == true && Selected == false)
-							{
-								style = GH_Skin.palette_hidden_standard;
-							}
-						}
-
-						if (base.Owner as GetGeometryParameter != null)
-						{
-							var owner = (GetGeometryParameter)base.Owner;
 							if (owner.Hidden == true && Selected == true)
 							{
 								style = GH_Skin.palette_hidden_selected;

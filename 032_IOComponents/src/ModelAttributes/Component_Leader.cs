@@ -8,7 +8,7 @@ using Grasshopper.Kernel.Parameters;
 using Rhino.Geometry;
 using Rhino.DocObjects;
 using Grasshopper.Rhinoceros.Annotations;
-using static IOComponents.ModelAttributes.ZuiComponent;
+using static IOComponents.ZuiComponent;
 
 namespace IOComponents.ModelAttributes
 {

@@ -10,10 +10,8 @@ using Rhino.Collections;
 using Rhino.Geometry;
 using Rhino.Geometry.Intersect;
 using Rhino.Geometry.Collections;
-using IOComponents.Utilities;
 using IOComponents.Properties;
 
-using static IOComponents.Utilities.ParameterHelpers;
 
 namespace IOComponents.SurfaceComponents
 {

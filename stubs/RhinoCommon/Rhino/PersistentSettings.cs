@@ -34,6 +34,8 @@ namespace Rhino
       if (!m_children.TryGetValue(key, out var child)) throw new KeyNotFoundException(key);
       return child;
     }
+    /// <summary>Set when the settings are being reset: they are not written back when the program ends.</summary>
+    public bool ResettingDontWrite { get; set; }
     public bool TryGetChild(string key, out PersistentSettings value) { return m_children.TryGetValue(key, out value); }
     public bool DeleteChild(string key) { return m_children.Remove(key); }
     public ICollection<string> ChildKeys => m_children.Keys;

@@ -35,6 +35,8 @@ namespace Rhino
     public DocObjects.Tables.ObjectTable Objects { get; }
     public DocObjects.Tables.LayerTable Layers { get; }
     public DocObjects.Tables.ViewTable Views { get; }
+    /// <summary>The viewport user-interface objects shown over the document's views.</summary>
+    public UI.ViewUserInterfaceCollection ViewUserInterface { get; } = new UI.ViewUserInterfaceCollection();
     Runtime.RuntimeDocumentData m_runtime_data;
     /// <summary>Values plug-ins keep with the document for the session.</summary>
     public Runtime.RuntimeDocumentData RuntimeData => m_runtime_data ?? (m_runtime_data = new Runtime.RuntimeDocumentData(this));
@@ -167,6 +169,20 @@ namespace Rhino
     DocObjects.Tables.NamedViewTable m_named_views;
     public DocObjects.Tables.NamedViewTable NamedViews => m_named_views ?? (m_named_views = new DocObjects.Tables.NamedViewTable(this));
 
+    /// <summary>What happened to a worksession's reference file.</summary>
+    public enum WorksessionFileChangeKind { Attached = 0, Detached = 1, Reloaded = 2 }
+    public class WorksessionFileChangedEventArgs : System.EventArgs
+    {
+      internal WorksessionFileChangedEventArgs(RhinoDoc doc, WorksessionFileChangeKind kind, uint modelSerialNumber, string path)
+      { Document = doc; ChangeKind = kind; WorksessionModelRuntimeSerialNumber = modelSerialNumber; FilePath = path; }
+      public RhinoDoc Document { get; }
+      public WorksessionFileChangeKind ChangeKind { get; }
+      public uint WorksessionModelRuntimeSerialNumber { get; }
+      public string FilePath { get; }
+    }
+    /// <summary>Raised when a file is attached to, detached from or reloaded in a worksession.</summary>
+    public static event System.EventHandler<WorksessionFileChangedEventArgs> WorksessionFileChanged;
+    internal static void RaiseWorksessionFileChanged(WorksessionFileChangedEventArgs e) { WorksessionFileChanged?.Invoke(e.Document, e); }
     public enum TextureMappingEventType { Added = 0, Deleted = 1, Undeleted = 2, Modified = 3 }
     public class TextureMappingEventArgs : System.EventArgs
     {

@@ -8,7 +8,6 @@ using Rhino.Geometry;
 using Rhino.Input;
 using Rhino.UI;
 using Rhino.UI.Annotations;
-using static Rhino.PersistentSettings;
 
 namespace Commands.Commands.Developer
 {

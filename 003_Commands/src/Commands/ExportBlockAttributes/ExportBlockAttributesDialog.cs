@@ -1,5 +1,6 @@
 namespace Commands.Commands.ExportBlockAttributes
 {
+    using Eto.Forms;
     using Rhino.UI;
     using Rhino.UI.Controls;
     using Rhino.UI.Forms;

@@ -307,7 +307,7 @@ namespace Commands.Commands.ExportBlockAttributes
     /// Saved flags are applied by position and only when the count matches the number of
     /// properties, so adding or removing an enum value makes older settings be ignored.
     /// </summary>
-    public void GetPersistentSettings(Command command)
+    public void GetPersistentSettings(Rhino.Commands.Command command)
     {
       if (command == null)
         return;
@@ -333,7 +333,7 @@ namespace Commands.Commands.ExportBlockAttributes
     /// Only property columns are saved; attribute columns depend on the selection and are not
     /// remembered.
     /// </summary>
-    public void SetPersistentSettings(Command command)
+    public void SetPersistentSettings(Rhino.Commands.Command command)
     {
       if (command == null)
         return;

@@ -1,5 +1,4 @@
 using Commands.Commands.Patch;
-using Commands.Helpers;
 using Rhino;
 using Rhino.Commands;
 using Rhino.Display;

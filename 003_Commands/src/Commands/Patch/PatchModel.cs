@@ -3,7 +3,6 @@ using Rhino.DocObjects;
 using Rhino.DocObjects.Custom;
 using Rhino.FileIO;
 using Rhino.Geometry;
-using Rhino.Notifications;
 using Rhino.Runtime.Notifications;
 using System;
 using System.Linq;

@@ -22,7 +22,7 @@ namespace Commands.Commands.Patch
     /// </summary>
     [CommandStyle(Style.DoNotRepeat | Style.NotUndoable | (Style)32)]
     [Guid("438397B8-9797-4FF9-8078-09F4C1CCA71E")]
-    public class PatchSelectCommand : Command
+    public class PatchSelectCommand : Rhino.Commands.Command
     {
         public PatchSelectCommand()
         {

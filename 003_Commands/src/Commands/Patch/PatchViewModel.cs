@@ -14,7 +14,6 @@ using Rhino.UI;
 using Eto;
 using Rhino.Runtime.Notifications;
 using Commands.Commands.Patch;
-using Rhino.Notifications;
 using System.Linq;
 using Rhino.UI.Forms;
 using Rhino.Display;

@@ -1,7 +1,6 @@
 using System;
 using System.ComponentModel;
 using System.Drawing;
-using Commands.Commands.UV;
 using Rhino;
 using Rhino.DocObjects;
 using Rhino.Geometry;

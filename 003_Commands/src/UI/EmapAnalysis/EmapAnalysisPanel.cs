@@ -13,6 +13,7 @@ using Rhino.UI.Theme;
 using System.IO;
 using System.Runtime.InteropServices;
 using Rhino;
+using OpenFileDialog = Eto.Forms.OpenFileDialog;
 
 namespace Commands.UI.EmapAnalysis
 {

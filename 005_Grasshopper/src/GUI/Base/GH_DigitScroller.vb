@@ -485,4 +485,10 @@ Namespace Grasshopper.GUI.Base
 
 #End Region
 
+  ''' <summary>
+  ''' The digit scroller control under the name used by the settings pages.
+  ''' </summary>
+  Public Class GH_DigitScroller
+    Inherits Grasshopper.GUI.GH_DigitScroller
+  End Class
 End Namespace

@@ -2,7 +2,7 @@ Namespace Grasshopper.GUI.Canvas
 ''' <summary>
 ''' Corners use 0 to 3 and edges 4 to 7, while the negative values mark None and All.
 ''' </summary>
-Public Enum EH_BorderIndex
+Public Enum GH_BorderTopology
     None = -2
     All = -1
     TopRight = 0

@@ -1065,6 +1065,7 @@ check_mesh_data:
                 ' Any press cancels a pending tooltip, and clears a shown one only if this canvas
                 ' owns it.
                 Dim evT As New GH_CanvasMouseEvent(Me.Viewport, e)
+                RaiseDocumentObjectMouseDown(evT)
 
                 ' Capture holders come first (interaction, widget, object), then uncaptured
                 ' widgets and objects. Only if none of them claims the click does the default

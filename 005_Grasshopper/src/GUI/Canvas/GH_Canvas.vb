@@ -13,6 +13,12 @@ Namespace Grasshopper.GUI.Canvas
     Private m_regenTimer As Timer
 
     Public Event DocumentChanged(ByVal sender As GH_Canvas, ByVal e As GH_CanvasDocumentChangedEventArgs)
+    ''' <summary>Relays of the events of the document shown on this canvas.</summary>
+    Public Event Document_ObjectsAdded(ByVal sender As GH_Document, ByVal e As GH_DocObjectEventArgs)
+    Public Event Document_ObjectsDeleted(ByVal sender As GH_Document, ByVal e As GH_DocObjectEventArgs)
+    Public Event Document_SettingsChanged(ByVal sender As GH_Document, ByVal e As GH_DocSettingsEventArgs)
+    ''' <summary>Raised when a mouse button goes down over an object of the document.</summary>
+    Public Event DocumentObjectMouseDown(ByVal sender As Object, ByVal e As GH_CanvasObjectMouseDownEventArgs)
 
 
 
@@ -24,11 +30,44 @@ Namespace Grasshopper.GUI.Canvas
       Set(ByVal value As GH_Document)
         If value Is m_document Then Return
         Dim old As GH_Document = m_document
+        If old IsNot Nothing Then
+          RemoveHandler old.ObjectsAdded, AddressOf RelayObjectsAdded
+          RemoveHandler old.ObjectsDeleted, AddressOf RelayObjectsDeleted
+          RemoveHandler old.SettingsChanged, AddressOf RelaySettingsChanged
+        End If
         m_document = value
+        If value IsNot Nothing Then
+          AddHandler value.ObjectsAdded, AddressOf RelayObjectsAdded
+          AddHandler value.ObjectsDeleted, AddressOf RelayObjectsDeleted
+          AddHandler value.SettingsChanged, AddressOf RelaySettingsChanged
+        End If
         RaiseEvent DocumentChanged(Me, New GH_CanvasDocumentChangedEventArgs(old, value))
         Regen()
       End Set
     End Property
+
+    Private Sub RelayObjectsAdded(ByVal sender As Object, ByVal e As GH_DocObjectEventArgs)
+      RaiseEvent Document_ObjectsAdded(TryCast(sender, GH_Document), e)
+    End Sub
+    Private Sub RelayObjectsDeleted(ByVal sender As Object, ByVal e As GH_DocObjectEventArgs)
+      RaiseEvent Document_ObjectsDeleted(TryCast(sender, GH_Document), e)
+    End Sub
+    Private Sub RelaySettingsChanged(ByVal sender As Object, ByVal e As GH_DocSettingsEventArgs)
+      RaiseEvent Document_SettingsChanged(TryCast(sender, GH_Document), e)
+    End Sub
+    ''' <summary>Raises DocumentObjectMouseDown when an object of the document is under the mouse.</summary>
+    Private Sub RaiseDocumentObjectMouseDown(ByVal e As GH_CanvasMouseEvent)
+      If m_document Is Nothing Then Return
+      Dim picked As GH_RelevantObjectData = m_document.RelevantObjectAtPoint(e.CanvasLocation, GH_RelevantObjectFilter.Attributes)
+      If picked Is Nothing Then Return
+      RaiseEvent DocumentObjectMouseDown(Me, New GH_CanvasObjectMouseDownEventArgs(Me, m_document, picked, e.WinFormsEventArgs))
+    End Sub
+
+    ''' <summary>Redraws this canvas and the views of the host document.</summary>
+    Public Sub RedrawAll()
+      Refresh()
+      Instances.RedrawAll()
+    End Sub
 
     Public ReadOnly Property IsDocument As Boolean
       Get

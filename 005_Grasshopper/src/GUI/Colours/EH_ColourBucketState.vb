@@ -2,7 +2,7 @@ Namespace Grasshopper.GUI.Colours
 ''' <summary>
 ''' Blank is 0, the state of a default-initialised value.
 ''' </summary>
-Public Enum EH_ColourBucketState
+Public Enum GH_ColourBucketState
     Blank
     Selected
     Active

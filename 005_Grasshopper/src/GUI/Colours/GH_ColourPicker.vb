@@ -1260,33 +1260,33 @@ Partial Public Class GH_ColourPicker
 #End Region
 
 #Region " Sliders "
-    Private Sub sldChannel1_ValueChanged(sender As GH_Slider, nValue As Double, bIntermediate As Boolean) Handles sldChannel1.ValueChanged
+    Private Sub sldChannel1_ValueChanged(sender As Object, e As Base.GH_SliderEventArgs) Handles sldChannel1.ValueChanged
         ParseChannelSliders()
         Me.Refresh()
 
         ' Intermediate slider values are reported as dynamic, and the final value as
         ' semipermanent, matching the mouse drags.
-        If (bIntermediate) Then
+        If (e.Intermediate) Then
             OnColourChanged(GH_ColourPickerEventType.dynamic)
         Else
             OnColourChanged(GH_ColourPickerEventType.semipermanent)
         End If
     End Sub
-    Private Sub sldChannel2_ValueChanged(sender As GH_Slider, nValue As Double, bIntermediate As Boolean) Handles sldChannel2.ValueChanged
+    Private Sub sldChannel2_ValueChanged(sender As Object, e As Base.GH_SliderEventArgs) Handles sldChannel2.ValueChanged
         ParseChannelSliders()
         Me.Refresh()
 
-        If (bIntermediate) Then
+        If (e.Intermediate) Then
             OnColourChanged(GH_ColourPickerEventType.dynamic)
         Else
             OnColourChanged(GH_ColourPickerEventType.semipermanent)
         End If
     End Sub
-    Private Sub sldChannel3_ValueChanged(sender As GH_Slider, nValue As Double, bIntermediate As Boolean) Handles sldChannel3.ValueChanged
+    Private Sub sldChannel3_ValueChanged(sender As Object, e As Base.GH_SliderEventArgs) Handles sldChannel3.ValueChanged
         ParseChannelSliders()
         Me.Refresh()
 
-        If (bIntermediate) Then
+        If (e.Intermediate) Then
             OnColourChanged(GH_ColourPickerEventType.dynamic)
         Else
             OnColourChanged(GH_ColourPickerEventType.semipermanent)

@@ -959,6 +959,8 @@ Namespace Grasshopper.Kernel
     Sub AddRuntimeMessage(ByVal Type As GH_RuntimeMessageLevel, ByVal Message As String)
     Function RuntimeMessages(ByVal level As GH_RuntimeMessageLevel) As IList(Of String)
     Property Locked() As Boolean
+    Property Phase() As GH_SolutionPhase
+    Property MutableNickName() As Boolean
   End Interface 'IGH_ActiveObject
 
 #Region " Attributes "
@@ -970,6 +972,8 @@ Namespace Grasshopper.Kernel
     ''' </summary>
     ''' <param name="point">Point to check.</param>
     ''' <returns>True if the point lies within this object, False otherwise.</returns>
+    ''' <summary>The document object these attributes belong to.</summary>
+    ReadOnly Property DocObject() As IGH_DocumentObject
     Function IsPickRegion(ByVal point As PointF) As Boolean
     ''' <summary>
     ''' Overload for box selection. method chooses between Window and Crossing picking for the
@@ -1096,6 +1100,11 @@ Namespace Grasshopper.Kernel
     ''' Gets or sets the index of the master parameter.
     ''' </summary>
     Property MasterParameterIndex() As Integer
+    ''' <summary>The short text shown under the component, or Nothing.</summary>
+    Property Message() As String
+    ReadOnly Property Params() As GH_ComponentParamServer
+    ReadOnly Property InConstructor() As Boolean
+    Property DataComparison() As GH_DataComparison
 
     ''' <summary>
     ''' Gets whether the current index identifies a valid master parameter.

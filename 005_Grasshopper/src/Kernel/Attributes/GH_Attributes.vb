@@ -28,7 +28,7 @@ Namespace Grasshopper.Kernel.Attributes
       End Get
     End Property
 
-    Public ReadOnly Property DocObject As IGH_DocumentObject
+    Public ReadOnly Property DocObject As IGH_DocumentObject Implements IGH_Attributes.DocObject
       Get
         Return m_owner
       End Get

@@ -533,7 +533,7 @@ Namespace Grasshopper.Kernel.Data
     ''' Gets the last element in the last populated branch in the set of data
     ''' trees.
     ''' </summary>
-    Public Overloads ReadOnly Property LastItem(ByVal filter_nulls As Boolean) As T
+    Public Overloads ReadOnly Property LastItem(Optional ByVal filter_nulls As Boolean = False) As T
       Get
         If (Me.PathCount = 0) Then Return Nothing
 

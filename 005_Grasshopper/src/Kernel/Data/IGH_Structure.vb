@@ -88,7 +88,7 @@ Namespace Grasshopper.Kernel.Data
     ReadOnly Property Paths As IList(Of GH_Path)
     ReadOnly Property StructureProxy As IList(Of System.Collections.IList)
     ReadOnly Property TopologyDescription As String
-    ReadOnly Property Path(index As Integer) As GH_Path
+    Default ReadOnly Property Path(index As Integer) As GH_Path
     Sub Reverse()
   End Interface
 End Namespace

@@ -297,6 +297,7 @@ Namespace Grasshopper.Kernel.Types
     End Function
 
     Private Class GH_Proxy : Inherits GH_GooProxy(Of GH_Boolean)
+      Private m_valid As Boolean
 
       Public Sub New(Value As GH_Boolean)
         MyBase.New(Value)

@@ -21,6 +21,9 @@ Namespace Grasshopper.Kernel.Types
     Inherits GH_GeometricGoo(Of Rhino.Geometry.Box)
     Implements IGH_BakeAwareData, IGH_PreviewData, IGH_RenderAwareData
 
+    Private m_mesh As Mesh
+    Protected m_ref_id As Guid = Guid.Empty
+
     #Region "constructors"
     Public Sub New()
       MyBase.New()

@@ -189,7 +189,7 @@ Public Class GH_Culture
         Return False
       End Try
       If item Is Nothing Then Return False
-      m_item.Value = item
+      Owner.Value = item
       Return True
     End Function
 
@@ -198,11 +198,11 @@ Public Class GH_Culture
      DisplayName("LCID")>
     Public Property LCID() As Integer
       Get
-        Return m_item.Value.LCID
+        Return Owner.Value.LCID
       End Get
       Set(ByVal value As Integer)
         ' An unsupported LCID makes the CultureInfo constructor throw out of this setter.
-        m_item.Value = New CultureInfo(value)
+        Owner.Value = New CultureInfo(value)
       End Set
     End Property
 
@@ -213,7 +213,7 @@ Public Class GH_Culture
       Get
         ' Calendar does not override ToString, so this shows the type name, e.g.
         ' "System.Globalization.GregorianCalendar".
-        Return m_item.Value.Calendar.ToString()
+        Return Owner.Value.Calendar.ToString()
       End Get
     End Property
 
@@ -222,7 +222,7 @@ Public Class GH_Culture
      DisplayName("English name")>
     Public ReadOnly Property EnglishName() As String
       Get
-        Return m_item.Value.EnglishName
+        Return Owner.Value.EnglishName
       End Get
     End Property
 
@@ -231,13 +231,13 @@ Public Class GH_Culture
      DisplayName("Native name)")>
     Public ReadOnly Property NativeName() As String
       Get
-        Return m_item.Value.NativeName
+        Return Owner.Value.NativeName
       End Get
     End Property
 
     Public Overrides ReadOnly Property Valid As Boolean
       Get
-        Return m_item.IsValid
+        Return Owner.IsValid
       End Get
     End Property
 

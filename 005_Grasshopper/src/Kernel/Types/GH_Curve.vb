@@ -21,6 +21,7 @@ Namespace Grasshopper.Kernel.Types
     Implements IGH_BakeAwareData
     Implements IGH_PreviewData
     Implements IGH_GeometricGooWithObjRef
+    Private m_objref As ObjRef
 
     ''' <summary>
     ''' Returns a separate ObjRef each call, so a caller disposing it leaves m_objref intact. With

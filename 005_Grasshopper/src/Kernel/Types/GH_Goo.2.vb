@@ -8,6 +8,8 @@ Partial Public MustInherit Class GH_GeometricGoo(Of T)
   Inherits GH_Goo(Of T)
   Implements IGH_GeometricGoo
 
+  Protected m_reference As Guid = Guid.Empty
+
   Protected Sub New()
   End Sub
   Protected Sub New(internal_data As T)

@@ -79,7 +79,7 @@ Namespace Grasshopper.Kernel.Types
     ''' The value is handed out when Q is T (or a base of it); wrappers of the same kind hand out
     ''' themselves.
     ''' </summary>
-    Public Overridable Function CastTo(Of Q)(ByRef target As Q) As Boolean Implements IGH_Goo.CastTo
+    Public Overridable Function CastTo(Of Q)(<System.Runtime.InteropServices.Out()> ByRef target As Q) As Boolean Implements IGH_Goo.CastTo
       If TypeOf m_value Is Q Then
         target = DirectCast(CObj(m_value), Q)
         Return True

@@ -22,6 +22,9 @@ Namespace Grasshopper.Kernel.Types
     Inherits GH_GeometricGoo(Of Light)
     Implements IGH_GeometricGooWithObjRef, IGH_PreviewData, IGH_BakeAwareData
 
+    Private m_ref_guid As Guid = Guid.Empty
+    Private m_objref As ObjRef
+
 #Region " Constructors "
 
     Public Sub New()

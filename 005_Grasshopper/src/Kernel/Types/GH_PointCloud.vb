@@ -18,6 +18,10 @@ Namespace Grasshopper.Kernel.Types
     Inherits GH_GeometricGoo(Of PointCloud)
     Implements IGH_BakeAwareData, IGH_PreviewData, IGH_GeometricGooWithObjRef
 
+    Private m_display As DisplayPointSet
+    Private m_objref As ObjRef
+    Private m_ref_guid As Guid = Guid.Empty
+
     Public Sub New()
       MyBase.New()
     End Sub

@@ -30,6 +30,11 @@ Namespace Grasshopper.Kernel.Types
     Implements IGH_RenderAwareData
     Implements IGH_GeometricGooWithObjRef
 
+    Protected m_ref_guid As Guid
+    Private m_wires As Curve()
+    Private m_meshes As RhinoC.Mesh()
+    Private m_objref As ObjRef
+
 #Region " UV lookup "
 
     ''' <summary>

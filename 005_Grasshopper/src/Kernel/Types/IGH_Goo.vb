@@ -17,7 +17,7 @@ Namespace Grasshopper.Kernel.Types
     ReadOnly Property IsValidWhyNot As String
     ReadOnly Property TypeName As String
     ReadOnly Property TypeDescription As String
-    Function CastTo(Of Q)(ByRef target As Q) As Boolean
+    Function CastTo(Of Q)(<System.Runtime.InteropServices.Out()> ByRef target As Q) As Boolean
 
     Function EmitProxy() As IGH_GooProxy
     Function CastFrom(source As Object) As Boolean

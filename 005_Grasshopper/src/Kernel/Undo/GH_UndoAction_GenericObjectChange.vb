@@ -48,8 +48,8 @@ Public Class GH_UndoAction_GenericObjectChange
             ' recorded wires.
             obj.Attributes.AppendToAttributeTree(attr_list)
             For Each attr In attr_list
-                If TypeOf attr.Owner Is IGH_Param Then
-                    Dim param As IGH_Param = CType(attr.Owner, IGH_Param)
+                If TypeOf attr.DocObject Is IGH_Param Then
+                    Dim param As IGH_Param = CType(attr.DocObject, IGH_Param)
                     param.ClearProxySources()
                 End If
             Next

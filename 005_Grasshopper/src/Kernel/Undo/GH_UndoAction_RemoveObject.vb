@@ -59,8 +59,8 @@ Public Class GH_UndoAction_RemoveObject
         obj.Attributes.AppendToAttributeTree(tlAttributes)
         ' Proxy sources from the snapshot are cleared, so only the recorded wires get rebuilt.
         For Each attrib In tlAttributes
-            If TypeOf attrib.Owner Is IGH_Param Then
-                Dim par As IGH_Param = CType(attrib.Owner, IGH_Param)
+            If TypeOf attrib.DocObject Is IGH_Param Then
+                Dim par As IGH_Param = CType(attrib.DocObject, IGH_Param)
                 par.ClearProxySources()
             End If
         Next

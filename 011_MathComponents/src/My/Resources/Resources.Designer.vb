@@ -1741,5 +1741,135 @@ Namespace My.Resources
                 Return ResourceManager.GetString("VB_Script_Template", resourceCulture)
             End Get
         End Property
+
+        '''<summary>
+        '''  Looks up a localized resource of type System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Default_24x24_CSNET_Script() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("Default_24x24_CSNET_Script", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized resource of type System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Default_24x24_ComplexExponent() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("Default_24x24_ComplexExponent", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized resource of type System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Default_24x24_ComplexSquare() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("Default_24x24_ComplexSquare", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized resource of type System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Default_24x24_ComplexSquareRoot() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("Default_24x24_ComplexSquareRoot", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized resource of type System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Default_24x24_CreateMatrix() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("Default_24x24_CreateMatrix", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized resource of type System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Default_24x24_DecomposeMatrix() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("Default_24x24_DecomposeMatrix", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized resource of type System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Default_24x24_Extremes() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("Default_24x24_Extremes", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized resource of type System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Default_24x24_FindKeyValue() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("Default_24x24_FindKeyValue", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized resource of type System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Default_24x24_FormatString() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("Default_24x24_FormatString", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized resource of type System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Default_24x24_MatchString() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("Default_24x24_MatchString", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized resource of type System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Default_24x24_StringDistance() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("Default_24x24_StringDistance", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized resource of type System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Default_24x24_StringToChars() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("Default_24x24_StringToChars", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized resource of type System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property Default_24x24_VBNET_Script() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("Default_24x24_VBNET_Script", resourceCulture)
+                Return CType(obj, System.Drawing.Bitmap)
+            End Get
+        End Property
     End Module
 End Namespace

@@ -20,7 +20,7 @@ using Rhino.DocObjects.Tables;
 using Rhino.DocObjects.Custom;
 using Rhino.Geometry;
 using Rhino.Render;
-using ZuiComponent;
+using static IOComponents.ZuiComponent;
 
 namespace IOComponents.ModelAttributes.Components
 {

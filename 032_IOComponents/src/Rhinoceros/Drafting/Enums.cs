@@ -4,8 +4,6 @@ using Rhino;
 using Rhino.UI;
 using Rhino.Geometry;
 using Grasshopper.Kernel;
-using static IOComponents.Utility;
-using static IOComponents.Tructure;
 using GH_IO.Serialization;
 using Grasshopper.Kernel.Data;
 

@@ -8,7 +8,7 @@ using System.Drawing;
 
 namespace IOComponents.Rhinoceros.FileIO
 {
-    [Version("9.0.25284.12001", Exposure.hidden)]
+    [Version("9.0.25284.12001", GH_Exposure.hidden)]
     public class Component_ExportOptionsIGES : ZuiComponent
     {
         // In order to improve Inputs/Outputs management, these arrays will hold the parameters of each type, with their indices

@@ -35,7 +35,7 @@ namespace IOComponents.Rhinoceros.FileIO
         public override GH_Exposure Exposure => GH_Exposure.septenary | GH_Exposure.obscure;
         protected override Bitmap Icon => Resources.ExportOptions_24x24;
         public Component_ExportOptionsSKP()
-          : base("Export Options SKP", "EO-SKP", "Construct a SketchUp export options set.", IOComponents.Rhinoceros.FileIO.ModuleOptions.ComponentsCategory, IOComponents.Rhinoceros.FileIO.ModuleOptions.ContentSubcategory)
+          : base("Export Options SKP", "EO-SKP", "Construct a SketchUp export options set.", ModuleOptions.ComponentsCategory, ModuleOptions.ContentSubcategory)
         { }
         protected override ParamDefinition[] Inputs => Component_ExportOptionsSKP.inputs;
         protected override ParamDefinition[] Outputs => Component_ExportOptionsSKP.outputs;

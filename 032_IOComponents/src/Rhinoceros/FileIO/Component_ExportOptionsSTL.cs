@@ -37,7 +37,7 @@ namespace IOComponents.Rhinoceros.FileIO
         public override GH_Exposure Exposure => GH_Exposure.septenary | GH_Exposure.obscure;
         protected override Bitmap Icon => Resources.ExportOptions_24x24;
         public Component_ExportOptionsSTL()
-          : base("Export Options STL", "EO-STL", "Construct a STL export options set.", IOComponents.Rhinoceros.FileIO.ModuleOptions.ComponentsCategory, IOComponents.Rhinoceros.FileIO.ModuleOptions.ContentSubcategory)
+          : base("Export Options STL", "EO-STL", "Construct a STL export options set.", ModuleOptions.ComponentsCategory, ModuleOptions.ContentSubcategory)
         { }
         protected override ParamDefinition[] Inputs => Component_ExportOptionsSTL.inputs;
         protected override ParamDefinition[] Outputs => Component_ExportOptionsSTL.outputs;

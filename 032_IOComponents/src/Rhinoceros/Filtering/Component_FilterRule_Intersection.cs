@@ -51,7 +51,7 @@ namespace IOComponents.Rhinoceros.Filtering
     protected override void SolveInstance(IGH_DataAccess DA)
     {
       int index = 0;
-      if (!GetDataList(DA, inputs[index++].Param.Name, out List<Types.GH_Predicate> rules)) { return; }
+      if (!TryGetDataList(DA, inputs[index++].Param.Name, out List<Types.GH_Predicate> rules)) { return; }
 
       // An empty list produces no filter instead of one that passes everything.
       if (rules.Count <= 0)

@@ -46,7 +46,7 @@ namespace IOComponents.Rhinoceros.Filtering
     {
       int i = 0;
       List<GH_Predicate> rules;
-      if (!GetDataList(DA, inputs[i++].Param.Name, out rules))
+      if (!TryGetDataList(DA, inputs[i++].Param.Name, out rules))
         return;
 
       // An empty list gives no output rather than a filter that always returns false.

@@ -11,7 +11,7 @@ using Grasshopper.Rhinoceros;
 using Grasshopper.Rhinoceros.Model;
 using Grasshopper.Rhinoceros.Params;
 using Grasshopper.Rhinoceros.Model.Params;
-using ZuiComponent = IOComponents.Components.ZuiComponent;
+using ZuiComponent = IOComponents.ZuiComponent;
 
 namespace IOComponents.Rhinoceros.Query
 {

@@ -5,7 +5,7 @@ using Grasshopper.Kernel;
 using Grasshopper.Rhinoceros;
 using Grasshopper.Rhinoceros.Render;
 using Grasshopper.Rhinoceros.Params;
-using ZuiComponent = IOComponents.Components.ZuiComponent;
+using ZuiComponent = IOComponents.ZuiComponent;
 using Grasshopper.Rhinoceros.Model.Params;
 
 namespace IOComponents.Rhinoceros.Query

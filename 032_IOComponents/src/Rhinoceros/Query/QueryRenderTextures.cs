@@ -15,7 +15,7 @@ using Grasshopper.Rhinoceros.Render.Params;
 using IOComponents.Properties;
 using Rhino;
 using Rhino.Render;
-using ZuiComponent;
+using static IOComponents.ZuiComponent;
 
 namespace IOComponents.Rhinoceros.Query
 {

@@ -5,7 +5,7 @@ using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
 using Grasshopper.Kernel.Types;
 
-using Rhino.Geometry.Light;
+using static Rhino.Geometry.Light;
 
 namespace IOComponents.Rhinoceros.Render;
 

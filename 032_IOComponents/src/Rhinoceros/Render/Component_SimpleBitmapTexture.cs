@@ -37,7 +37,7 @@ namespace IOComponents.Rhinoceros.Render
     /// <inheritdoc />
     public Component_SimpleBitmapTexture()
       : base("Simple Bitmap Texture", "Simple Bitmap Texture",
-        "Create a simple bitmap texture from an image file", Rhinoceros.ModuleOptions.ComponentsCategory, Rhinoceros.ModuleOptions.MaterialsSubcategory)
+        "Create a simple bitmap texture from an image file", ModuleOptions.ComponentsCategory, ModuleOptions.MaterialsSubcategory)
     { }
 
     #region Input and output

@@ -37,7 +37,7 @@ namespace IOComponents.Rhinoceros.Render
     /// <inheritdoc />
     public Component_SingleColorTexture()
       : base("Single Color Texture", "Single Color Texture",
-        "Create a texture from a single color", Rhinoceros.ModuleOptions.ComponentsCategory, Rhinoceros.ModuleOptions.MaterialsSubcategory)
+        "Create a texture from a single color", ModuleOptions.ComponentsCategory, ModuleOptions.MaterialsSubcategory)
     { }
 
     #region Input and output

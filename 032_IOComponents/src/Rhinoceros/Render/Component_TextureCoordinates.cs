@@ -5,7 +5,7 @@ using Grasshopper.Kernel.Types;
 using Rhino.Geometry;
 using System.Linq;
 
-using ZUIParam = IOComponents.Rhinoceros.ZuiComponent.ParamDefinition;
+using ZUIParam = IOComponents.ZuiComponent.ParamDefinition;
 namespace IOComponents.Rhinoceros.Render
 {
 	public class Component_TextureCoordinates : ZuiComponent

@@ -9,7 +9,7 @@ using IOComponents.Properties;
 using IOComponents.Rhinoceros.Query;
 using Rhino;
 using Rhino.Render;
-using ZuiComponent;
+using static IOComponents.ZuiComponent;
 using Param = Grasshopper.Rhinoceros.Params.Param_MatchText;
 
 namespace IOComponents.Rhinoceros.Render

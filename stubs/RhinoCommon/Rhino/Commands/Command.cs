@@ -6,7 +6,16 @@ namespace Rhino.Commands
 {
   public abstract class Command
   {
-    protected Command() { }
+    protected Command() { lock (s_all) s_all.Add(new WeakReference<Command>(this)); }
+    static readonly System.Collections.Generic.List<WeakReference<Command>> s_all = new System.Collections.Generic.List<WeakReference<Command>>();
+    /// <summary>The English (or local) name of the command with the id, or null when there is none.</summary>
+    public static string LookupCommandName(Guid commandId, bool englishName)
+    {
+      lock (s_all)
+        for (int i = s_all.Count - 1; i >= 0; i--)
+          if (s_all[i].TryGetTarget(out var c) && c.Id == commandId) return englishName ? c.EnglishName : c.LocalName;
+      return null;
+    }
 
     public abstract string EnglishName { get; }
     public virtual string LocalName { get { return EnglishName; } }
@@ -16,7 +25,10 @@ namespace Rhino.Commands
       get
       {
         var attr = (GuidAttribute)Attribute.GetCustomAttribute(GetType(), typeof(GuidAttribute));
-        return attr == null ? Guid.Empty : new Guid(attr.Value);
+        if (attr != null) return new Guid(attr.Value);
+        // Without a Guid attribute the id is made from the type's full name, so it is the same in every run.
+        using (var md5 = System.Security.Cryptography.MD5.Create())
+          return new Guid(md5.ComputeHash(System.Text.Encoding.UTF8.GetBytes(GetType().FullName ?? GetType().Name)));
       }
     }
 
@@ -66,6 +78,8 @@ namespace Rhino.Commands
     public static event EventHandler<UndoRedoEventArgs> UndoRedo;
     /// <summary>The URL of the command's help page.</summary>
     protected virtual string CommandContextHelpUrl => null;
+    /// <summary>Rebuilds a result from its history record; commands that record history override it.</summary>
+    protected virtual bool ReplayHistory(DocObjects.ReplayHistoryData replayData) { return false; }
     /// <summary>Shows the help page of the command with the id.</summary>
     public static void DisplayHelp(Guid commandId) { UI.RhinoHelp.Show("command:" + commandId.ToString("D")); }
   }

@@ -14,5 +14,6 @@ namespace Rhino.Commands
     public Result CommandResult { get; }
     public RhinoDoc Document { get; }
     public uint DocumentSerialNumber => Document?.RuntimeSerialNumber ?? 0;
+    public uint DocumentRuntimeSerialNumber => DocumentSerialNumber;
   }
 }

@@ -38,6 +38,8 @@ namespace Rhino.Display
     public string LocalName => DisplayAttributes.LocalName;
     public DisplayPipelineAttributes DisplayAttributes { get; private set; }
     public bool InMenu { get; set; } = true;
+    /// <summary>True for the technical family of modes (Technical, Artistic, Pen).</summary>
+    public bool IsTechnical => Id == TechId || Id == ArtisticId || Id == PenId;
     public bool AllowObjectAssignment { get; set; } = true;
     public bool SupportsShading => DisplayAttributes.ShadingEnabled;
     public void Dispose() { }

@@ -19,6 +19,7 @@ namespace Rhino.Display
     public System.Drawing.Rectangle ClipBounds => System.Drawing.Rectangle.Empty;
 
     public void DrawPoint(params object[] args) { }
+    public void DrawSurfaceDirectionIndicators(params object[] args) { }
     public void DrawPoints(params object[] args) { }
     public void DrawLine(params object[] args) { }
     public void DrawLines(params object[] args) { }
@@ -55,6 +56,8 @@ namespace Rhino.Display
     public void DrawAnnotation(params object[] args) { }
     public void DrawHatch(params object[] args) { }
     public void DrawSprite(params object[] args) { }
+    public void DrawSprites(params object[] args) { }
+    public void DrawLineArrow(params object[] args) { }
     public void DrawBitmap(params object[] args) { }
     public void DrawZebraPreview(params object[] args) { }
     public void DrawEmapPreview(params object[] args) { }
@@ -107,6 +110,14 @@ namespace Rhino.Display
     public void PushCullFaceMode(CullFaceMode mode) { }
     public void PopCullFaceMode() { }
     public void EnableColorWriting(bool enable) { }
+    /// <summary>Draws what is queued (the stand-in draws nothing).</summary>
+    public void Flush() { }
+    public ZBiasMode ZBiasMode { get; set; } = ZBiasMode.Disabled;
+    /// <summary>The display material of the object in this pipeline: its draw colour as a material.</summary>
+    public DisplayMaterial SetupObjectDisplayMaterial(RhinoDoc doc, DocObjects.RhinoObject rhinoObject, System.Drawing.Color color)
+    {
+      return new DisplayMaterial(color);
+    }
     public void EnableDepthWriting(bool enable) { }
     public void EnableDepthTesting(bool enable) { }
     public void EnableLighting(bool enable) { }

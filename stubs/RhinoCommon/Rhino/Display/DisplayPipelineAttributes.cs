@@ -23,7 +23,42 @@ namespace Rhino.Display
     public System.Guid RealtimeDisplayId { get; set; }
     public bool UseAssignedObjectMaterial { get; set; } = true;
     public CurveThicknessUse CurveThicknessUsage { get; set; } = CurveThicknessUse.ObjectWidth;
-    public enum SurfaceThicknessUse { ObjectWidth = 0, PreDefined = 1, UserDefined = 2 }
+    public enum SurfaceThicknessUse { ObjectWidth = 0, PreDefined = 1, UserDefined = 2, Explicit = 3 }
+    public enum SurfaceNakedEdgeThicknessUse { ObjectWidth = 0, PreDefined = 1, UserDefined = 2, ExplicitNaked = 3 }
+    public enum SurfaceEdgeColorUse { Normal = 0, Picked = 1 }
+    public enum SurfaceNakedEdgeColorUse { Normal = 0, Picked = 1 }
+    public bool XrayAllObjects { get; set; }
+    public bool DisableTransparency { get; set; }
+    public bool PerPixelLighting { get; set; }
+    public bool ShowEdges { get; set; } = true;
+    public bool ShowCreases { get; set; } = true;
+    public bool ShowSilhouttes { get; set; }
+    public int EdgeThickness { get; set; } = 1;
+    public int SilhoutteThickness { get; set; } = 1;
+    public bool EdgeLineUseSingleColor { get; set; }
+    public Color EdgeLineColor { get; set; } = Color.Black;
+    public bool SilhouetteLineUseSingleColor { get; set; }
+    public Color SilhouetteLineColor { get; set; } = Color.Black;
+    public bool ShowSurfaceEdges { get; set; } = true;
+    public bool ShowSurfaceNakedEdge { get; set; }
+    public bool ShowTangentEdges { get; set; } = true;
+    public bool ShowTangentSeams { get; set; } = true;
+    public int SurfaceNakedEdgeThickness { get; set; } = 1;
+    SurfaceNakedEdgeThicknessUse m_naked_edge_thickness_usage = SurfaceNakedEdgeThicknessUse.ObjectWidth;
+    public SurfaceNakedEdgeThicknessUse GetSurfaceNakedEdgeThicknessUsage() { return m_naked_edge_thickness_usage; }
+    public void SetSurfaceNakedEdgeThicknessUsage(SurfaceNakedEdgeThicknessUse usage) { m_naked_edge_thickness_usage = usage; }
+    public void SetSurfaceEdgeThicknessUsage(SurfaceThicknessUse usage) { SurfaceEdgeThicknessUsage = usage; }
+    public SurfaceEdgeColorUse SurfaceEdgeColorUsage { get; set; } = SurfaceEdgeColorUse.Normal;
+    public Color SurfaceEdgeColor { get; set; } = Color.Black;
+    public SurfaceNakedEdgeColorUse SurfaceNakedEdgeColorUsage { get; set; } = SurfaceNakedEdgeColorUse.Normal;
+    public Color SurfaceNakedEdgeColor { get; set; } = Color.Black;
+    public int SurfaceEdgeColorReductionPercent { get; set; }
+    public int SurfaceNakedEdgeColorReductionPercent { get; set; }
+    public bool SurfaceIsoColorsUsed { get; set; }
+    public Color SurfaceIsoUColor { get; set; } = Color.Black;
+    public Color SurfaceIsoVColor { get; set; } = Color.Black;
+    /// <summary>The native attributes, for changes made through them (the stand-in keeps none).</summary>
+    public System.IntPtr NonConstPointer() { return System.IntPtr.Zero; }
     public enum SubDThicknessUse { ObjectWidth = 0, PreDefined = 1, UserDefined = 2 }
     public SurfaceThicknessUse SurfaceEdgeThicknessUsage { get; set; } = SurfaceThicknessUse.ObjectWidth;
     public SurfaceThicknessUse GetSurfaceEdgeThicknessUsage() { return SurfaceEdgeThicknessUsage; }

@@ -52,6 +52,56 @@ namespace Rhino.Display
     public void SetConstructionPlane(Plane plane) { m_cplane = plane; }
     public void SetConstructionPlane(DocObjects.ConstructionPlane cplane) { if (cplane != null) m_cplane = cplane.Plane; }
     public bool ZoomExtents() { return true; }
+    /// <summary>Turns the camera to one of the standard projections (the view's name is taken as given).</summary>
+    public bool SetProjection(DefinedViewportProjection projection, string viewName, bool updateConstructionPlane)
+    {
+      Vector3d direction, up = Vector3d.ZAxis;
+      switch (projection)
+      {
+        case DefinedViewportProjection.Top: direction = -Vector3d.ZAxis; up = Vector3d.YAxis; break;
+        case DefinedViewportProjection.Bottom: direction = Vector3d.ZAxis; up = Vector3d.YAxis; break;
+        case DefinedViewportProjection.Left: direction = Vector3d.XAxis; break;
+        case DefinedViewportProjection.Right: direction = -Vector3d.XAxis; break;
+        case DefinedViewportProjection.Front: direction = Vector3d.YAxis; break;
+        case DefinedViewportProjection.Back: direction = -Vector3d.YAxis; break;
+        case DefinedViewportProjection.Perspective:
+        case DefinedViewportProjection.TwoPointPerspective: direction = new Vector3d(-1, 1, -1); break;
+        default: return false;
+      }
+      IsParallelProjection = projection != DefinedViewportProjection.Perspective && projection != DefinedViewportProjection.TwoPointPerspective;
+      CameraDirection = direction;
+      CameraUp = up;
+      CameraLocation = Point3d.Origin - direction * 50;
+      if (!string.IsNullOrEmpty(viewName)) Name = viewName;
+      if (updateConstructionPlane)
+      {
+        var x = Vector3d.CrossProduct(up, -direction);
+        m_cplane = new Plane(Point3d.Origin, x, up);
+      }
+      ChangeCounter++;
+      return true;
+    }
+    /// <summary>Turns the camera to an isometric parallel projection.</summary>
+    public bool SetProjection(IsometricCamera isometricCamera, string viewName, bool updateConstructionPlane)
+    {
+      Vector3d direction;
+      switch (isometricCamera)
+      {
+        case IsometricCamera.SWNE: direction = new Vector3d(1, 1, -1); break;
+        case IsometricCamera.SENW: direction = new Vector3d(-1, 1, -1); break;
+        case IsometricCamera.NESW: direction = new Vector3d(-1, -1, -1); break;
+        case IsometricCamera.NWSE: direction = new Vector3d(1, -1, -1); break;
+        default: return false;
+      }
+      IsParallelProjection = true;
+      CameraDirection = direction;
+      CameraUp = Vector3d.ZAxis;
+      CameraLocation = Point3d.Origin - direction * 50;
+      if (!string.IsNullOrEmpty(viewName)) Name = viewName;
+      if (updateConstructionPlane) m_cplane = Plane.WorldXY;
+      ChangeCounter++;
+      return true;
+    }
     public bool ZoomBoundingBox(BoundingBox box) { return box.IsValid; }
     public Plane GetFrustumNearPlane() { return new Plane(CameraLocation, CameraDirection); }
     public bool GetFrustumNearPlane(out Plane plane) { plane = Snapshot().FrustumNearPlane; return plane.IsValid; }

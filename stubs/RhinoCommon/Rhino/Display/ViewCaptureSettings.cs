@@ -13,6 +13,24 @@ namespace Rhino.Display
     bool m_scale_to_fit;
 
     public ViewCaptureSettings() { }
+    /// <summary>Writes the capture options to a child of the settings with the name.</summary>
+    public void Save(string name, PersistentSettings settings)
+    {
+      var s = settings.AddChild(name);
+      s.SetDouble("Resolution", Resolution); s.SetDouble("DefaultPrintWidthMillimeters", DefaultPrintWidthMillimeters);
+      s.SetBool("DrawBackground", DrawBackground); s.SetBool("DrawGrid", DrawGrid); s.SetBool("DrawAxis", DrawAxis);
+      s.SetBool("DrawSelectedObjectsOnly", DrawSelectedObjectsOnly); s.SetBool("RasterMode", RasterMode); s.SetBool("DrawMargins", DrawMargins);
+      s.SetBool("DrawClippingPlanes", DrawClippingPlanes); s.SetBool("ApplyDisplayModeThicknessScales", ApplyDisplayModeThicknessScales);
+    }
+    /// <summary>Reads the capture options written by Save; options not found keep their values.</summary>
+    public void Load(string name, PersistentSettings settings)
+    {
+      if (!settings.TryGetChild(name, out var s)) return;
+      Resolution = s.GetDouble("Resolution", Resolution); DefaultPrintWidthMillimeters = s.GetDouble("DefaultPrintWidthMillimeters", DefaultPrintWidthMillimeters);
+      DrawBackground = s.GetBool("DrawBackground", DrawBackground); DrawGrid = s.GetBool("DrawGrid", DrawGrid); DrawAxis = s.GetBool("DrawAxis", DrawAxis);
+      DrawSelectedObjectsOnly = s.GetBool("DrawSelectedObjectsOnly", DrawSelectedObjectsOnly); RasterMode = s.GetBool("RasterMode", RasterMode); DrawMargins = s.GetBool("DrawMargins", DrawMargins);
+      DrawClippingPlanes = s.GetBool("DrawClippingPlanes", DrawClippingPlanes); ApplyDisplayModeThicknessScales = s.GetBool("ApplyDisplayModeThicknessScales", ApplyDisplayModeThicknessScales);
+    }
 
     public RhinoDoc Document { get; set; }
     /// <summary>Dots per inch of the page.</summary>

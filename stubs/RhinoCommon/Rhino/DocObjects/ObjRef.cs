@@ -13,6 +13,16 @@ namespace Rhino.DocObjects
     public ObjRef(RhinoObject rhinoObject) { m_object = rhinoObject; m_id = rhinoObject?.Id ?? Guid.Empty; m_doc = rhinoObject?.Document; }
     public ObjRef(Guid id) : this(RhinoDoc.ActiveDoc, id) { }
     public ObjRef(RhinoDoc doc, Guid id) { m_doc = doc; m_id = id; m_object = doc?.Objects.FindId(id); }
+    /// <summary>A reference to a component (an edge, a face...) of the object.</summary>
+    public ObjRef(RhinoDoc doc, Guid id, ComponentIndex componentIndex) : this(doc, id)
+    {
+      m_component = componentIndex;
+      if (m_object?.Geometry is Brep brep && componentIndex.Index >= 0)
+      {
+        if (componentIndex.ComponentIndexType == ComponentIndexType.BrepEdge && componentIndex.Index < brep.Edges.Count) m_piece = brep.Edges[componentIndex.Index];
+        else if (componentIndex.ComponentIndexType == ComponentIndexType.BrepFace && componentIndex.Index < brep.Faces.Count) m_piece = brep.Faces[componentIndex.Index];
+      }
+    }
     internal ObjRef(RhinoObject rhinoObject, Point3d selectionPoint) : this(rhinoObject) { m_point = selectionPoint; }
     internal ObjRef(RhinoObject rhinoObject, ComponentIndex index, GeometryBase piece) : this(rhinoObject) { m_component = index; m_piece = piece; }
 

@@ -18,6 +18,7 @@ namespace Rhino.DocObjects
     public int LayerIndex { get; set; }
     public Color ObjectColor { get; set; }
     /// <summary>The colour the object is drawn with: its own, or its layer's.</summary>
+    public Color DrawColor(RhinoDoc document, Guid viewportId) { return DrawColor(document); }
     public Color DrawColor(RhinoDoc document)
     {
       if (ColorSource == ObjectColorSource.ColorFromObject) return ObjectColor;

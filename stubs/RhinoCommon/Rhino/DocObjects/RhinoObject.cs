@@ -55,6 +55,11 @@ namespace Rhino.DocObjects
     /// <summary>Whether the history record is kept when the object is replaced (set while a command replaces it).</summary>
     internal bool CopyHistoryOnReplace { get; private set; }
     public void SetCopyHistoryOnReplace(bool bCopy) { CopyHistoryOnReplace = bCopy; }
+    /// <summary>The history record the object was made with, if any.</summary>
+    internal HistoryRecord m_history;
+    public bool HasHistoryRecord() { return m_history != null; }
+    public bool DeleteHistoryRecord() { bool had = m_history != null; m_history = null; return had; }
+    public bool SetHistory(HistoryRecord history) { if (history == null) return false; m_history = history; return true; }
     public ObjectAttributes Attributes
     {
       get { return m_attributes; }
@@ -131,9 +136,12 @@ namespace Rhino.DocObjects
     public bool EnableVisualAnalysisMode(Display.VisualAnalysisMode mode, bool enable)
     {
       if (mode == null || !mode.ObjectSupportsAnalysisMode(this)) return false;
-      if (enable) m_analysis_modes.Add(mode.Id); else m_analysis_modes.Remove(mode.Id);
+      bool changed = enable ? m_analysis_modes.Add(mode.Id) : m_analysis_modes.Remove(mode.Id);
+      if (changed) AnalysisModeChanged?.Invoke(this, new RhinoObjectAnalysisModeChangedEventArgs(this, mode.Id, enable));
       return true;
     }
+    /// <summary>Raised when an object's visual analysis mode is turned on or off.</summary>
+    public static event EventHandler<RhinoObjectAnalysisModeChangedEventArgs> AnalysisModeChanged;
     public Display.VisualAnalysisMode[] GetActiveVisualAnalysisModes()
     {
       var list = new List<Display.VisualAnalysisMode>();

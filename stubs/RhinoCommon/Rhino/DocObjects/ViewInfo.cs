@@ -3,8 +3,10 @@ using System;
 
 namespace Rhino.DocObjects
 {
-  public class ViewInfo
+  public class ViewInfo : IDisposable
   {
+    /// <summary>The view description holds nothing to release.</summary>
+    public void Dispose() { }
     public ViewInfo() { Viewport = new ViewportInfo(); }
     public ViewInfo(Display.RhinoViewport rhinoViewport) { Viewport = new ViewportInfo(rhinoViewport); Name = rhinoViewport?.Name; }
     public ViewInfo(ViewInfo other) { Viewport = new ViewportInfo(other.Viewport); Name = other.Name; NamedViewId = other.NamedViewId; }

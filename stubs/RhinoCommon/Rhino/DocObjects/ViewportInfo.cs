@@ -52,6 +52,14 @@ namespace Rhino.DocObjects
     public bool IsParallelProjection { get { return m_parallel; } set { m_parallel = value; if (value) m_two_point = false; } }
     public bool IsPerspectiveProjection => !m_parallel;
     public bool IsTwoPointPerspectiveProjection => !m_parallel && m_two_point;
+    /// <summary>Whether the parallel view is seen as reflected in a mirror (a reflected ceiling plan).</summary>
+    public bool IsParallelReflectedProjection { get; private set; }
+    public bool ChangeToParallelReflectedProjection()
+    {
+      if (!ChangeToParallelProjection(true)) return false;
+      IsParallelReflectedProjection = true;
+      return true;
+    }
     public bool ChangeToParallelProjection(bool symmetricFrustum)
     {
       if (m_parallel) return true;
@@ -67,7 +75,7 @@ namespace Rhino.DocObjects
       if (d <= 0) d = 1;
       double s = m_near / d;
       m_left *= s; m_right *= s; m_bottom *= s; m_top *= s;
-      m_parallel = false;
+      m_parallel = false; IsParallelReflectedProjection = false;
       return true;
     }
     public bool ChangeToTwoPointPerspectiveProjection(double targetDistance, Vector3d up, double lensLength)

@@ -9,6 +9,12 @@ namespace Rhino.Geometry
   public class AngularDimension : Dimension
   {
     public AngularDimension() { }
+    /// <summary>The dimension of the arc's angle, its line offset from the arc.</summary>
+    public AngularDimension(Arc arc, double offset)
+    {
+      var d = Create(null, arc, offset);
+      Plane = d.Plane; DefPoint1 = d.DefPoint1; DefPoint2 = d.DefPoint2; DimlinePoint2d = d.DimlinePoint2d;
+    }
 
     public override AnnotationType AnnotationType => AnnotationType.Angular;
     /// <summary>Plane coordinates: the centre is the plane origin.</summary>

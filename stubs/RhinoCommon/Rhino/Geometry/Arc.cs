@@ -12,6 +12,26 @@ namespace Rhino.Geometry
     public Arc(Circle circle, double angleRadians) : this(circle, new Interval(0, angleRadians)) { }
     public Arc(Circle circle, Interval angleIntervalRadians) { m_plane = circle.Plane; m_radius = circle.Radius; m_angle = angleIntervalRadians; }
     public Arc(Plane plane, double radius, double angleRadians) { m_plane = plane; m_radius = radius; m_angle = new Interval(0, angleRadians); }
+    /// <summary>The arc leaving pointA along tangentA and ending at pointB; invalid when the three are in line.</summary>
+    public Arc(Point3d pointA, Vector3d tangentA, Point3d pointB)
+    {
+      m_plane = Plane.Unset; m_radius = 0; m_angle = Interval.Unset;
+      var d = pointB - pointA;
+      var t = tangentA;
+      if (!t.Unitize()) return;
+      var n = Vector3d.CrossProduct(t, d);
+      if (!n.Unitize()) return;
+      var p = Vector3d.CrossProduct(n, t);
+      p.Unitize();
+      double r = d.SquareLength / (2.0 * (d * p));
+      var center = pointA + p * r;
+      m_radius = Math.Abs(r);
+      m_plane = new Plane(center, pointA - center, t);
+      m_plane.ClosestParameter(pointB, out double x, out double y);
+      double a = Math.Atan2(y, x);
+      if (a <= 0) a += 2.0 * Math.PI;
+      m_angle = new Interval(0, a);
+    }
     public Arc(Point3d startPoint, Point3d pointOnInterior, Point3d endPoint)
     {
       var c = new Circle(startPoint, pointOnInterior, endPoint);

@@ -7,7 +7,7 @@ using System.Linq;
 namespace Rhino.Geometry
 {
   [Serializable]
-  public class Brep : GeometryBase
+  public partial class Brep : GeometryBase
   {
     internal List<List<Point3d>> m_faces = new List<List<Point3d>>();
 
@@ -43,6 +43,18 @@ namespace Rhino.Geometry
     }
 
     /// <summary>Closed when every edge is shared by two faces.</summary>
+    /// <summary>Inside when a ray from the point crosses the faces an odd number of times (solids only).</summary>
+    public bool IsPointInside(Point3d point, double tolerance, bool strictlyIn)
+    {
+      if (!IsSolid) return false;
+      var box = GetBoundingBox(false);
+      var ray = new LineCurve(point, point + new Vector3d(0.5773, 0.5829, 0.5715) * (box.Diagonal.Length * 2 + 1));
+      if (!Intersect.Intersection.CurveBrep(ray, this, tolerance, 0, out double[] t)) return false;
+      if (t.Any(x => ray.PointAt(x).DistanceTo(point) <= tolerance)) return !strictlyIn;
+      return t.Length % 2 == 1;
+    }
+    /// <summary>Filleting brep edges is not modelled: null.</summary>
+    public static Brep[] CreateFilletEdges(Brep brep, IEnumerable<int> edgeIndices, IEnumerable<double> startRadii, IEnumerable<double> endRadii, BlendType blendType, RailType railType, bool setbackFillets, double tolerance, double angleTolerance) { return null; }
     public bool IsSolid => m_faces.Count > 0 && EdgeLines().All(e => EdgeUseCount(e) == 2);
     public bool IsManifold => EdgeLines().All(e => EdgeUseCount(e) <= 2);
     public bool IsSurface => m_faces.Count == 1;

@@ -28,6 +28,20 @@ namespace Rhino.Geometry
     }
     public Brep Brep => m_brep;
     public int FaceIndex => m_index;
+    // The meshes set on the faces of each brep, by face and kind.
+    static readonly System.Runtime.CompilerServices.ConditionalWeakTable<Brep, System.Collections.Generic.Dictionary<(int, MeshType), Mesh>> s_meshes =
+      new System.Runtime.CompilerServices.ConditionalWeakTable<Brep, System.Collections.Generic.Dictionary<(int, MeshType), Mesh>>();
+    /// <summary>The face's mesh of the kind, once one is set; null before.</summary>
+    public Mesh GetMesh(MeshType meshType)
+    {
+      return s_meshes.TryGetValue(m_brep, out var d) && d.TryGetValue((m_index, meshType), out var m) ? m : null;
+    }
+    public bool SetMesh(MeshType meshType, Mesh mesh)
+    {
+      var d = s_meshes.GetOrCreateValue(m_brep);
+      if (mesh == null) d.Remove((m_index, meshType)); else d[(m_index, meshType)] = mesh;
+      return true;
+    }
     public bool OrientationIsReversed => false;
     public override DocObjects.ObjectType ObjectType => DocObjects.ObjectType.Surface;
 
@@ -43,6 +57,12 @@ namespace Rhino.Geometry
     internal override IEnumerable<Point3d> DefiningPoints() { return Loop; }
     internal override void ApplyTransform(Transform xform) { m_brep.Transform(xform); }
     /// <summary>Inside, outside or on the boundary of the face's polygon at (u, v).</summary>
+    /// <summary>The iso curve of the face's surface: a face here is bounded by its outer loop only, so it is one piece.</summary>
+    public Curve[] TrimAwareIsoCurve(int direction, double constantParameter)
+    {
+      var c = IsoCurve(direction, constantParameter);
+      return c == null ? new Curve[0] : new[] { c };
+    }
     public PointFaceRelation IsPointOnFace(double u, double v)
     {
       var p = FacePlane;

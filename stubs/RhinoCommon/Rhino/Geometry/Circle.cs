@@ -23,6 +23,54 @@ namespace Rhino.Geometry
       m_radius = c.DistanceTo(point1);
     }
     public static Circle Unset => new Circle(Plane.Unset, RhinoMath.UnsetValue);
+    /// <summary>The smallest circle in the world XY plane holding all the points (incremental construction), and the
+    /// indices of the points on it (within the tolerance).</summary>
+    public static bool TrySmallestEnclosingCircle(System.Collections.Generic.IEnumerable<Point2d> points, double tolerance, out Circle circle, out int[] indicesOnCircle)
+    {
+      circle = Unset; indicesOnCircle = new int[0];
+      var p = System.Linq.Enumerable.ToList(points ?? new Point2d[0]);
+      if (p.Count == 0) return false;
+      double cx = p[0].X, cy = p[0].Y, r = 0;
+      bool Outside(Point2d q) { return System.Math.Sqrt((q.X - cx) * (q.X - cx) + (q.Y - cy) * (q.Y - cy)) > r + tolerance; }
+      void Two(Point2d a, Point2d b) { cx = (a.X + b.X) / 2; cy = (a.Y + b.Y) / 2; r = a.DistanceTo(b) / 2; }
+      bool Three(Point2d a, Point2d b, Point2d c)
+      {
+        double d = 2 * (a.X * (b.Y - c.Y) + b.X * (c.Y - a.Y) + c.X * (a.Y - b.Y));
+        if (System.Math.Abs(d) < 1e-300) return false;
+        double a2 = a.X * a.X + a.Y * a.Y, b2 = b.X * b.X + b.Y * b.Y, c2 = c.X * c.X + c.Y * c.Y;
+        cx = (a2 * (b.Y - c.Y) + b2 * (c.Y - a.Y) + c2 * (a.Y - b.Y)) / d;
+        cy = (a2 * (c.X - b.X) + b2 * (a.X - c.X) + c2 * (b.X - a.X)) / d;
+        r = System.Math.Sqrt((a.X - cx) * (a.X - cx) + (a.Y - cy) * (a.Y - cy));
+        return true;
+      }
+      for (int i = 1; i < p.Count; i++)
+      {
+        if (!Outside(p[i])) continue;
+        cx = p[i].X; cy = p[i].Y; r = 0;
+        for (int j = 0; j < i; j++)
+        {
+          if (!Outside(p[j])) continue;
+          Two(p[i], p[j]);
+          for (int k = 0; k < j; k++)
+          {
+            if (!Outside(p[k])) continue;
+            if (!Three(p[i], p[j], p[k]))
+            {
+              // In a line: the circle on the two points furthest apart.
+              var pairs = new[] { (p[i], p[j]), (p[i], p[k]), (p[j], p[k]) };
+              var far = System.Linq.Enumerable.First(System.Linq.Enumerable.OrderByDescending(pairs, x => x.Item1.DistanceTo(x.Item2)));
+              Two(far.Item1, far.Item2);
+            }
+          }
+        }
+      }
+      var on = new System.Collections.Generic.List<int>();
+      for (int i = 0; i < p.Count; i++)
+        if (System.Math.Abs(System.Math.Sqrt((p[i].X - cx) * (p[i].X - cx) + (p[i].Y - cy) * (p[i].Y - cy)) - r) <= tolerance) on.Add(i);
+      circle = new Circle(new Point3d(cx, cy, 0), r);
+      indicesOnCircle = on.ToArray();
+      return true;
+    }
 
     public Plane Plane { get { return m_plane; } set { m_plane = value; } }
     public double Radius { get { return m_radius; } set { m_radius = value; } }

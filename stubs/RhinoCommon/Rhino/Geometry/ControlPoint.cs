@@ -4,6 +4,7 @@ namespace Rhino.Geometry
   public struct ControlPoint
   {
     public ControlPoint(Point3d pt) { Location = pt; Weight = 1.0; }
+    public static implicit operator ControlPoint(Point3d pt) { return new ControlPoint(pt); }
     public ControlPoint(Point3d pt, double weight) { Location = pt; Weight = weight; }
     public ControlPoint(double x, double y, double z) : this(new Point3d(x, y, z)) { }
     public Point3d Location { get; set; }

@@ -321,6 +321,142 @@ namespace Rhino.Geometry
     public virtual NurbsCurve ToNurbsCurve() { return NurbsCurve.CreateFromPoints(Sample(64), 1); }
     public virtual Curve Trim(double t0, double t1) { return null; }
     public Curve Trim(Interval domain) { return Trim(domain.T0, domain.T1); }
+    /// <summary>The pieces between the parameters (those inside the domain, in order).</summary>
+    public Curve[] Split(IEnumerable<double> t)
+    {
+      var d = Domain;
+      var cuts = t.Where(x => x > d.Min && x < d.Max).Distinct().OrderBy(x => x).ToList();
+      cuts.Insert(0, d.Min);
+      cuts.Add(d.Max);
+      var pieces = new List<Curve>();
+      for (int i = 0; i < cuts.Count - 1; i++)
+      {
+        var piece = Trim(cuts[i], cuts[i + 1]);
+        if (piece == null) return null;
+        pieces.Add(piece);
+      }
+      return pieces.ToArray();
+    }
+    /// <summary>The curvature vector at t (from the change of the tangent over the arc length nearby).</summary>
+    public Vector3d CurvatureAt(double t)
+    {
+      var d = Domain;
+      double h = Math.Max(Math.Abs(d.Length) * 1e-4, 1e-10);
+      double a = Math.Max(d.Min, t - h), b = Math.Min(d.Max, t + h);
+      double s = Evaluate(a).DistanceTo(Evaluate(b));
+      if (s <= 0) return Vector3d.Zero;
+      return (TangentAt(b) - TangentAt(a)) / s;
+    }
+    /// <summary>Parameters where the pieces of the curve meet (polyline corners, polycurve joints, inner NURBS knots).</summary>
+    internal virtual IEnumerable<double> BreakParameters() { yield break; }
+    /// <summary>The first parameter after t0 and up to t1 where the curve is not continuous to the given level.</summary>
+    public bool GetNextDiscontinuity(Continuity continuityType, double t0, double t1, out double t)
+    {
+      t = RhinoMath.UnsetValue;
+      double lo = Math.Min(t0, t1), hi = Math.Max(t0, t1);
+      foreach (var b in BreakParameters().Where(x => x > lo && x < hi).Distinct().OrderBy(x => x))
+      {
+        if (!IsDiscontinuousAt(continuityType, b)) continue;
+        t = b;
+        return true;
+      }
+      return false;
+    }
+    bool IsDiscontinuousAt(Continuity c, double b)
+    {
+      if (c == Continuity.None) return false;
+      if (c == Continuity.Cinfinity_continuous || c == Continuity.Gsmooth_continuous) return true;
+      var d = Domain;
+      double h = Math.Max(Math.Abs(d.Length) * 1e-6, 1e-12);
+      var p = Evaluate(b);
+      var left = p - Evaluate(Math.Max(d.Min, b - h));
+      var right = Evaluate(Math.Min(d.Max, b + h)) - p;
+      if (c == Continuity.C0_continuous || c == Continuity.C0_locus_continuous) return false;
+      if (!left.Unitize() || !right.Unitize()) return false;
+      if (left * right < Math.Cos(RhinoMath.ToRadians(0.1))) return true;
+      if (c == Continuity.C1_continuous || c == Continuity.C1_locus_continuous || c == Continuity.G1_continuous || c == Continuity.G1_locus_continuous) return false;
+      double k = Math.Max(Math.Abs(d.Length) * 1e-3, 1e-8);
+      var ka = CurvatureAt(Math.Max(d.Min, b - k));
+      var kb = CurvatureAt(Math.Min(d.Max, b + k));
+      return (ka - kb).Length > 1e-3 * Math.Max(1.0, Math.Max(ka.Length, kb.Length));
+    }
+    public static Curve CreateInterpolatedCurve(IEnumerable<Point3d> points, int degree, CurveKnotStyle knots) { return CreateInterpolatedCurve(points, degree, knots, Vector3d.Unset, Vector3d.Unset); }
+    public static Curve CreateInterpolatedCurve(IEnumerable<Point3d> points, int degree) { return CreateInterpolatedCurve(points, degree, CurveKnotStyle.Uniform); }
+    /// <summary>
+    /// A curve from the end of curveA to the start of curveB: a line for positional continuity,
+    /// else a cubic leaving and arriving along the end tangents, bulges scaling the tangent arms.
+    /// </summary>
+    public static Curve CreateBlendCurve(Curve curveA, Curve curveB, BlendContinuity continuity, double bulgeA, double bulgeB)
+    {
+      if (curveA == null || curveB == null) return null;
+      var a = curveA.PointAtEnd; var b = curveB.PointAtStart;
+      double dist = a.DistanceTo(b);
+      if (dist <= RhinoMath.ZeroTolerance) return null;
+      if (continuity == BlendContinuity.Position) return new LineCurve(a, b);
+      var ta = curveA.TangentAtEnd; var tb = curveB.TangentAtStart;
+      var pts = new[] { a, a + ta * (bulgeA * dist / 3.0), b - tb * (bulgeB * dist / 3.0), b };
+      return NurbsCurve.Create(false, 3, pts);
+    }
+    /// <summary>Matching a curve end to another curve is not modelled: null.</summary>
+    public static Curve[] CreateMatchCurve(Curve curve0, bool reverse0, BlendContinuity continuity, Curve curve1, bool reverse1, PreserveEnd preserve, bool average) { return null; }
+    /// <summary>
+    /// Offset in the plane: lines are moved sideways, arcs and circles change radius and polylines
+    /// get sharp corners; other curves are not modelled (null).
+    /// </summary>
+    public Curve[] Offset(Plane plane, double distance, double tolerance, CurveOffsetCornerStyle cornerStyle)
+    {
+      if (this is LineCurve lc)
+      {
+        var side = Vector3d.CrossProduct(lc.Line.Direction, plane.ZAxis);
+        if (!side.Unitize()) return null;
+        var line = lc.Line; line.Transform(Geometry.Transform.Translation(side * distance));
+        return new Curve[] { new LineCurve(line) };
+      }
+      if (this is ArcCurve ac)
+      {
+        var arc = ac.Arc;
+        double sign = arc.Plane.ZAxis * plane.ZAxis >= 0 ? 1.0 : -1.0;
+        arc.Radius = arc.Radius + sign * distance;
+        if (arc.Radius <= RhinoMath.ZeroTolerance) return null;
+        return new Curve[] { new ArcCurve(arc) };
+      }
+      if (this is PolylineCurve pc && pc.PointCount >= 2)
+      {
+        var pl = pc.ToPolyline();
+        var lines = new List<Line>();
+        for (int i = 0; i < pl.Count - 1; i++)
+        {
+          var side = Vector3d.CrossProduct(pl[i + 1] - pl[i], plane.ZAxis);
+          if (!side.Unitize()) continue;
+          var line = new Line(pl[i], pl[i + 1]); line.Transform(Geometry.Transform.Translation(side * distance));
+          lines.Add(line);
+        }
+        if (lines.Count == 0) return null;
+        var pts = new List<Point3d> { lines[0].From };
+        for (int i = 0; i < lines.Count - 1; i++)
+          pts.Add(Intersect.Intersection.LineLine(lines[i], lines[i + 1], out double s, out _) ? lines[i].PointAt(s) : lines[i].To);
+        pts.Add(lines[lines.Count - 1].To);
+        if (pc.IsClosed && lines.Count > 2 && Intersect.Intersection.LineLine(lines[lines.Count - 1], lines[0], out double sc, out _))
+        {
+          pts[0] = lines[lines.Count - 1].PointAt(sc);
+          pts[pts.Count - 1] = pts[0];
+        }
+        return new Curve[] { new PolylineCurve(pts) };
+      }
+      return null;
+    }
+    /// <summary>Pulls onto planar faces (a projection onto the face plane); other faces are not modelled (null).</summary>
+    public static Curve[] PullToBrepFace(Curve curve, BrepFace face, double tolerance)
+    {
+      if (curve == null || face == null || !face.TryGetPlane(out Plane plane, tolerance)) return null;
+      var c = (Curve)curve.Duplicate();
+      return c.Transform(Geometry.Transform.PlanarProjection(plane)) ? new[] { c } : null;
+    }
+    public Curve[] PullToBrepFace(BrepFace face, double tolerance) { return PullToBrepFace(this, face, tolerance); }
+    /// <summary>Projection onto a brep is not modelled: null.</summary>
+    public static Curve[] ProjectToBrep(Curve curve, Brep brep, Vector3d direction, double tolerance) { return null; }
+    /// <summary>Offsetting on a surface is not modelled: null.</summary>
+    public Curve[] OffsetOnSurface(BrepFace face, double distance, double fittingTolerance) { return null; }
     public Curve[] Split(double t)
     {
       var a = Trim(Domain.T0, t); var b = Trim(t, Domain.T1);

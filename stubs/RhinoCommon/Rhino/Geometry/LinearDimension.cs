@@ -11,6 +11,11 @@ namespace Rhino.Geometry
     AnnotationType m_type = AnnotationType.Aligned;
 
     public LinearDimension() { }
+    /// <summary>A dimension in the plane between two extension points with its line through the third (plane coordinates).</summary>
+    public LinearDimension(Plane dimensionPlane, Point2d extensionLine1End, Point2d extensionLine2End, Point2d pointOnDimensionLine)
+    {
+      Plane = dimensionPlane; DefPoint1 = extensionLine1End; DefPoint2 = extensionLine2End; DimlinePoint = pointOnDimensionLine;
+    }
 
     public override AnnotationType AnnotationType => m_type;
     public bool Aligned { get { return m_type == AnnotationType.Aligned; } set { m_type = value ? AnnotationType.Aligned : AnnotationType.Rotated; } }

@@ -22,11 +22,48 @@ namespace Rhino.Geometry
 
     public Collections.MeshVertexList Vertices => new Collections.MeshVertexList(this);
     public Collections.MeshFaceList Faces => new Collections.MeshFaceList(this);
+    /// <summary>The signed volume the faces enclose (divergence theorem): negative when they face inward.</summary>
+    public double Volume()
+    {
+      double v = 0;
+      void Tri(int a, int b, int c) { Point3d p = m_vertices[a], q = m_vertices[b], r = m_vertices[c]; v += Vector3d.CrossProduct(new Vector3d(p), new Vector3d(q)) * new Vector3d(r) / 6.0; }
+      foreach (var f in m_faces) { Tri(f.A, f.B, f.C); if (f.IsQuad) Tri(f.A, f.C, f.D); }
+      return v;
+    }
+    /// <summary>The Gaussian curvature at each vertex by angle defect: (2 pi - the corner angles), or (pi - ...) on the
+    /// boundary, over a third of the area of the triangles around it. Quads count as two triangles. Null without faces.</summary>
+    public double[] DiscreteGaussianCurvatures()
+    {
+      if (m_faces.Count == 0) return null;
+      int n = m_vertices.Count;
+      var angle = new double[n]; var area = new double[n];
+      var edges = new Dictionary<long, int>();
+      void Edge(int a, int b) { long key = Math.Min(a, b) * (long)n + Math.Max(a, b); edges.TryGetValue(key, out var c); edges[key] = c + 1; }
+      void Triangle(int a, int b, int c)
+      {
+        Point3d pa = m_vertices[a], pb = m_vertices[b], pc = m_vertices[c];
+        double ar = Vector3d.CrossProduct(pb - pa, pc - pa).Length / 2;
+        angle[a] += Vector3d.VectorAngle(pb - pa, pc - pa); angle[b] += Vector3d.VectorAngle(pa - pb, pc - pb); angle[c] += Vector3d.VectorAngle(pa - pc, pb - pc);
+        area[a] += ar / 3; area[b] += ar / 3; area[c] += ar / 3;
+      }
+      foreach (var f in m_faces)
+      {
+        Triangle(f.A, f.B, f.C);
+        if (f.IsQuad) { Triangle(f.A, f.C, f.D); Edge(f.A, f.B); Edge(f.B, f.C); Edge(f.C, f.D); Edge(f.D, f.A); }
+        else { Edge(f.A, f.B); Edge(f.B, f.C); Edge(f.C, f.A); }
+      }
+      var boundary = new bool[n];
+      foreach (var e in edges) if (e.Value == 1) { boundary[(int)(e.Key / n)] = true; boundary[(int)(e.Key % n)] = true; }
+      var k = new double[n];
+      for (int i = 0; i < n; i++) k[i] = area[i] > 0 ? ((boundary[i] ? Math.PI : 2 * Math.PI) - angle[i]) / area[i] : 0;
+      return k;
+    }
     public Collections.MeshVertexNormalList Normals => new Collections.MeshVertexNormalList(this);
     public Collections.MeshFaceNormalList FaceNormals => new Collections.MeshFaceNormalList(this);
     public Collections.MeshVertexColorList VertexColors => new Collections.MeshVertexColorList(this);
     public Collections.MeshTextureCoordinateList TextureCoordinates => new Collections.MeshTextureCoordinateList(this);
     public Collections.MeshTopologyEdgeList TopologyEdges => new Collections.MeshTopologyEdgeList(this);
+    public Collections.MeshTopologyVertexList TopologyVertices => new Collections.MeshTopologyVertexList(this);
 
     /// <summary>Closed when every edge (by vertex position) is shared by exactly two faces.</summary>
     public bool IsClosed

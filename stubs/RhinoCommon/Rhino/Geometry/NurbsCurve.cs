@@ -38,6 +38,20 @@ namespace Rhino.Geometry
     public override int SpanCount => Math.Max(0, m_cv.Length - m_order + 1);
     public Collections.NurbsCurvePointList Points => new Collections.NurbsCurvePointList(this);
     public Collections.NurbsCurveKnotList Knots => new Collections.NurbsCurveKnotList(this);
+    /// <summary>The Greville abscissa of control point index: the average of its degree knots.</summary>
+    public double GrevilleParameter(int index)
+    {
+      if (index < 0 || index >= m_cv.Length) return RhinoMath.UnsetValue;
+      double sum = 0;
+      for (int i = index; i < index + Degree; i++) sum += m_knots[i];
+      return sum / Degree;
+    }
+    internal override IEnumerable<double> BreakParameters()
+    {
+      var d = Domain;
+      for (int i = 0; i < m_knots.Length; i++)
+        if (m_knots[i] > d.Min && m_knots[i] < d.Max && (i == 0 || m_knots[i] != m_knots[i - 1])) yield return m_knots[i];
+    }
     public override Interval Domain
     {
       get { return new Interval(m_knots[m_order - 2], m_knots[m_cv.Length - 1]); }

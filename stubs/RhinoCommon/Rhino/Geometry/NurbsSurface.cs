@@ -13,6 +13,8 @@ namespace Rhino.Geometry
     internal double[] m_knots_u, m_knots_v; // order + count - 2 knots each
 
     NurbsSurface() { }
+    /// <summary>Ruled surfaces between curves are not modelled: null.</summary>
+    public static NurbsSurface CreateRuledSurface(Curve curveA, Curve curveB) { return null; }
     public static NurbsSurface Create(int dimension, bool isRational, int order0, int order1, int controlPointCount0, int controlPointCount1)
     {
       if (order0 < 2 || order1 < 2 || controlPointCount0 < order0 || controlPointCount1 < order1) return null;

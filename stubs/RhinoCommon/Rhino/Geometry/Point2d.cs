@@ -13,6 +13,8 @@ namespace Rhino.Geometry
     public static Point2d Unset => new Point2d(RhinoMath.UnsetValue, RhinoMath.UnsetValue);
     public bool IsValid => RhinoMath.IsValidDouble(X) && RhinoMath.IsValidDouble(Y);
     public double DistanceTo(Point2d other) { double dx = X - other.X, dy = Y - other.Y; return Math.Sqrt(dx * dx + dy * dy); }
+    public static Point2d operator +(Point2d a, Point2d b) { return new Point2d(a.X + b.X, a.Y + b.Y); }
+    public static Point2d operator *(double t, Point2d p) { return new Point2d(p.X * t, p.Y * t); }
     public static Point2d operator +(Point2d a, Vector2d b) { return new Point2d(a.X + b.X, a.Y + b.Y); }
     public static Vector2d operator -(Point2d a, Point2d b) { return new Vector2d(a.X - b.X, a.Y - b.Y); }
     public static Point2d operator *(Point2d p, double t) { return new Point2d(p.X * t, p.Y * t); }

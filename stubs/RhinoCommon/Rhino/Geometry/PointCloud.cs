@@ -102,6 +102,7 @@ namespace Rhino.Geometry
     public Color[] GetColors() { return m_colors.ToArray(); }
     public Point3d PointAt(int index) { return m_points[index]; }
     public int ClosestPoint(Point3d testPoint) { return Rhino.Collections.Point3dList.ClosestIndexInList(m_points, testPoint); }
+    public PointCloud GetRandomSubsample(uint numberOfPoints, System.Threading.CancellationToken cancelToken) { return GetRandomSubsample(numberOfPoints, cancelToken, null); }
     public PointCloud GetRandomSubsample(uint numberOfPoints, System.Threading.CancellationToken cancelToken, IProgress<double> progress)
     {
       cancelToken.ThrowIfCancellationRequested();

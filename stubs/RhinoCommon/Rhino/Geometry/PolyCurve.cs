@@ -32,6 +32,10 @@ namespace Rhino.Geometry
     internal bool Prepend(Curve curve) { if (curve == null) return false; m_segments.Insert(0, curve.DuplicateCurve()); return true; }
     public Curve[] Explode() { return m_segments.Select(s => s.DuplicateCurve()).ToArray(); }
     public override bool IsValid => base.IsValid && m_segments.Count > 0;
+    internal override IEnumerable<double> BreakParameters()
+    {
+      for (int i = 1; i < m_segments.Count; i++) yield return i;
+    }
     internal override Point3d Evaluate(double t)
     {
       if (m_segments.Count == 0) return Point3d.Unset;

@@ -79,6 +79,10 @@ namespace Rhino.Geometry
     public override int SpanCount => Math.Max(0, m_points.Count - 1);
     public override bool IsClosed => m_points.Count > 3 && m_points[0].DistanceTo(m_points[m_points.Count - 1]) <= RhinoMath.ZeroTolerance;
     internal override Point3d Evaluate(double t) { return m_points.PointAt(IndexParameter(t)); }
+    internal override IEnumerable<double> BreakParameters()
+    {
+      for (int i = 1; i < m_points.Count - 1; i++) yield return m_t == null ? i : m_t[i];
+    }
     public override double GetLength() { return m_points.Length; }
     public override bool IsPolyline() { return true; }
     public override bool TryGetPolyline(out Polyline polyline) { polyline = new Polyline(m_points); return true; }

@@ -57,6 +57,17 @@ namespace Rhino.Geometry
     public bool IsSolid => m_net != null && m_net.IsClosed;
     public Collections.SubDVertexList Vertices => new Collections.SubDVertexList(this);
     public int FaceCount => m_net?.Faces.Count ?? 0;
+    /// <summary>The closest point on the control net (the limit surface is not evaluated); false when none lies within maximumDistance (0: no limit).</summary>
+    public bool ClosestPoint(Point3d point, out Point3d closestPoint, out SubDComponentParameter sdComponentParameter, double maximumDistance)
+    {
+      closestPoint = Point3d.Unset;
+      sdComponentParameter = default(SubDComponentParameter);
+      if (m_net == null) return false;
+      int face = m_net.ClosestPoint(point, out closestPoint, maximumDistance);
+      if (face < 0) return false;
+      sdComponentParameter = new SubDComponentParameter(new ComponentIndex(ComponentIndexType.SubdFace, face));
+      return true;
+    }
 
     internal override IEnumerable<Point3d> DefiningPoints()
     {

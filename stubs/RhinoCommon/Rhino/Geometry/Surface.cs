@@ -104,6 +104,10 @@ namespace Rhino.Geometry
     }
 
     /// <summary>The iso-curve at the constant parameter, sampled as a polyline.</summary>
+    /// <summary>Shortest paths over a surface are not modelled: null.</summary>
+    public Curve ShortPath(Point2d start, Point2d end, double tolerance) { return null; }
+    /// <summary>Fitting a curve through surface points is not modelled: null.</summary>
+    public Curve InterpolatedCurveOnSurfaceUV(IEnumerable<Point2d> points, double tolerance) { return null; }
     public Curve IsoCurve(int direction, double constantParameter)
     {
       var d = Domain(direction == 0 ? 0 : 1);

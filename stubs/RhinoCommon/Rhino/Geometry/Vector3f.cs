@@ -20,6 +20,9 @@ namespace Rhino.Geometry
       return true;
     }
     public static Vector3f operator *(Vector3f v, float t) { return new Vector3f(v.X * t, v.Y * t, v.Z * t); }
+    /// <summary>Dot product.</summary>
+    public static float operator *(Vector3f a, Vector3f b) { return a.X * b.X + a.Y * b.Y + a.Z * b.Z; }
+    public static Vector3f Unset => new Vector3f(RhinoMath.UnsetSingle, RhinoMath.UnsetSingle, RhinoMath.UnsetSingle);
     public static Vector3f operator -(Vector3f v) { return new Vector3f(-v.X, -v.Y, -v.Z); }
     public static Vector3f operator +(Vector3f a, Vector3f b) { return new Vector3f(a.X + b.X, a.Y + b.Y, a.Z + b.Z); }
     public static bool operator ==(Vector3f a, Vector3f b) { return a.X == b.X && a.Y == b.Y && a.Z == b.Z; }

@@ -86,7 +86,7 @@ namespace Rhino.PlugIns
     }
     /// <summary>Plug-ins are loaded by the host at start; true when the one with the id is loaded.</summary>
     public static bool LoadPlugIn(Guid pluginId) { return Find(pluginId) != null; }
-    public static PersistentSettings GetPluginSettings(Guid plugInId, bool load) { return PersistentSettings.FromPlugInId(plugInId); }
+    public static PersistentSettings GetPluginSettings(Guid plugInId, bool load) { return plugInId == RhinoApp.CurrentRhinoId ? PersistentSettings.RhinoAppSettings : PersistentSettings.FromPlugInId(plugInId); }
     public static PlugIn Find(Guid pluginId)
     {
       return s_loaded.Find(p => p.Id == pluginId);

@@ -33,6 +33,31 @@ namespace Rhino.Render
     public string DisplayName => Name;
     public Fields.FieldDictionary Fields { get; }
 
+    RenderContentStyles m_styles;
+    /// <summary>The styles the content shows in its editors.</summary>
+    public RenderContentStyles Styles => m_styles;
+    protected void ModifyRenderContentStyles(RenderContentStyles stylesToAdd, RenderContentStyles stylesToRemove) { m_styles = (m_styles | stylesToAdd) & ~stylesToRemove; }
+
+    /// <summary>A hash of what the content renders: its type, its fields but the ones named (separated by ';') and its children.</summary>
+    public uint RenderHashExclude(CrcRenderHashFlags flags, string excludeParameterNames)
+    {
+      return CalculateRenderHash2(flags, (excludeParameterNames ?? string.Empty).Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries));
+    }
+    protected virtual uint CalculateRenderHash2(CrcRenderHashFlags flags, string[] excludeParameterNames)
+    {
+      unchecked
+      {
+        uint hash = (uint)TypeId.GetHashCode();
+        foreach (var field in Fields)
+          if (Array.IndexOf(excludeParameterNames ?? new string[0], field.Name) < 0)
+            hash = hash * 31 + (uint)(field.Name.GetHashCode() ^ (field.ValueAsObject()?.GetHashCode() ?? 0));
+        foreach (var kv in m_slots)
+          if (kv.Value.Child != null)
+            hash = hash * 31 + kv.Value.Child.CalculateRenderHash2(flags, excludeParameterNames);
+        return hash;
+      }
+    }
+
     public RhinoDoc DocumentOwner { get; internal set; }
     RhinoDoc m_assoc;
     /// <summary>The document the content belongs to: its owner, the one it was tied to, or its parent's.</summary>
@@ -103,7 +128,8 @@ namespace Rhino.Render
     internal static void RaiseDeleted(RenderContent c) { ContentDeleted?.Invoke(c, new RenderContentEventArgs(c)); }
     internal static void RaiseReplaced(RenderContent c) { ContentReplaced?.Invoke(c, new RenderContentEventArgs(c)); }
 
-    internal abstract RenderContent CreateEmpty();
+    /// <summary>A new content of the same kind; a plug-in's content class is made through its parameterless constructor.</summary>
+    internal virtual RenderContent CreateEmpty() { return (RenderContent)Activator.CreateInstance(GetType(), true); }
     /// <summary>Puts the new content in this one's place in the document's table.</summary>
     public bool Replace(RenderContent newContent)
     {
@@ -222,6 +248,16 @@ namespace Rhino.Render
       return c;
     }
     static readonly System.Collections.Generic.List<Type> s_registered_types = new System.Collections.Generic.List<Type>();
+    /// <summary>Registers the assembly's render content classes for the plug-in with the id; the types registered.</summary>
+    public static Type[] RegisterContent(System.Reflection.Assembly assembly, Guid pluginId)
+    {
+      if (assembly == null) return new Type[0];
+      var types = System.Linq.Enumerable.ToArray(System.Linq.Enumerable.Where(assembly.GetExportedTypes(), t => !t.IsAbstract && typeof(RenderContent).IsAssignableFrom(t)));
+      foreach (var t in types) if (!s_registered_types.Contains(t)) s_registered_types.Add(t);
+      return types;
+    }
+    /// <summary>The render content classes registered so far.</summary>
+    internal static Type[] RegisteredTypes => s_registered_types.ToArray();
     /// <summary>Registers the plug-in's render content classes; the types registered.</summary>
     public static Type[] RegisterContent(PlugIns.PlugIn plugin)
     {

@@ -20,6 +20,46 @@ namespace Rhino.Render
     }
     public bool SetFilename(string filename, RhinoDoc doc, ChangeContexts cc) { Fields.Set("filename", filename ?? string.Empty, cc); return true; }
 
+    public bool SetProjectionMode(TextureProjectionMode value, ChangeContexts cc) { Fields.Set("rdk-texture-projection-mode", (int)value, cc); return true; }
+    public bool SetRepeat(Geometry.Vector3d value, ChangeContexts cc) { Fields.Set("rdk-texture-repeat", value, cc); return true; }
+    public bool SetRotation(Geometry.Vector3d value, ChangeContexts cc) { Fields.Set("rdk-texture-rotation", value, cc); return true; }
+
+    /// <summary>The size in pixels of an image texture (its file's), or null.</summary>
+    public virtual (int width, int height, int depth)? PixelSize2
+    {
+      get
+      {
+        var file = Filename;
+        if (string.IsNullOrEmpty(file) || !System.IO.File.Exists(file)) return null;
+        try { using (var image = System.Drawing.Image.FromFile(file)) return (image.Width, image.Height, 1); }
+        catch (Exception) { return null; }
+      }
+    }
+
+    /// <summary>An evaluator of the texture's colours: an image texture is sampled from its file (repeating, nearest pixel); other textures have none.</summary>
+    public virtual TextureEvaluator CreateEvaluator(TextureEvaluatorFlags evaluatorFlags)
+    {
+      var file = Filename;
+      if (string.IsNullOrEmpty(file) || !System.IO.File.Exists(file)) return null;
+      try { return new ImageTextureEvaluator(evaluatorFlags, new System.Drawing.Bitmap(file)); }
+      catch (Exception) { return null; }
+    }
+
+    sealed class ImageTextureEvaluator : TextureEvaluator
+    {
+      System.Drawing.Bitmap m_image;
+      public ImageTextureEvaluator(TextureEvaluatorFlags flags, System.Drawing.Bitmap image) : base(flags) { m_image = image; }
+      public override Display.Color4f GetColor(Geometry.Point3d uvw, Geometry.Vector3d duvwdx, Geometry.Vector3d duvwdy)
+      {
+        if (m_image == null) return Display.Color4f.Empty;
+        double u = uvw.X - Math.Floor(uvw.X), v = uvw.Y - Math.Floor(uvw.Y);
+        int x = Math.Min(m_image.Width - 1, (int)(u * m_image.Width));
+        int y = Math.Min(m_image.Height - 1, (int)((1.0 - v) * m_image.Height));
+        return new Display.Color4f(m_image.GetPixel(x, y));
+      }
+      protected override void Dispose(bool disposing) { if (disposing) { m_image?.Dispose(); m_image = null; } }
+    }
+
     public static RenderTexture NewBitmapTexture(string filename, RhinoDoc doc)
     {
       var t = new BasicRenderTexture { Name = System.IO.Path.GetFileNameWithoutExtension(filename ?? string.Empty) };

@@ -11,6 +11,9 @@ namespace Rhino.Runtime
     internal RuntimeDocumentData(RhinoDoc doc) { m_doc = doc; }
     public bool ContainsKey(object key) { return m_values.ContainsKey(key); }
     public bool TryGetValue(object key, out object value) { return m_values.TryGetValue(key, out value); }
+    /// <summary>The value under the key when it is a T, else null.</summary>
+    public T TryGetValue<T>(object key) where T : class { return m_values.TryGetValue(key, out var value) ? value as T : null; }
+    public object this[object key] { get { m_values.TryGetValue(key, out var value); return value; } set { m_values[key] = value; } }
     public object GetValue(object key, Func<RhinoDoc, object> newValue)
     {
       if (!m_values.TryGetValue(key, out var value) && newValue != null)

@@ -71,6 +71,15 @@ namespace Rhino.UI
       color = new Display.Color4f(allowAlpha ? c : System.Drawing.Color.FromArgb(255, c));
       return true;
     }
+    /// <summary>The colour picker over the parent; colorCallback sees each colour picked while it is open.</summary>
+    public static bool ShowColorDialog(object parent, ref Display.Color4f color, bool allowAlpha, System.Action<Display.Color4f> colorCallback)
+    {
+      var dialog = new Eto.Forms.ColorDialog { Color = new Eto.Drawing.Color(color.R, color.G, color.B, color.A), AllowAlpha = allowAlpha };
+      dialog.ColorChanged += (s, e) => colorCallback?.Invoke(new Display.Color4f(dialog.Color.R, dialog.Color.G, dialog.Color.B, dialog.Color.A));
+      if (dialog.ShowDialog(parent as Eto.Forms.Control) != Eto.Forms.DialogResult.Ok) return false;
+      color = new Display.Color4f(dialog.Color.R, dialog.Color.G, dialog.Color.B, allowAlpha ? dialog.Color.A : 1f);
+      return true;
+    }
     /// <summary>A list of the active document's layers to pick one from; true when one was picked.</summary>
     public static bool ShowSelectLayerDialog(ref int layerIndex, string dialogTitle, bool showNewLayerButton, bool showSetCurrentButton, ref bool initialSetCurrentState)
     {

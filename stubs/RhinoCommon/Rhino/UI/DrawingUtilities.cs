@@ -21,5 +21,7 @@ namespace Rhino.UI
       if (stream != null) { try { return Image.FromStream(stream); } catch (System.ArgumentException) { } }
       return new Bitmap(16, 16);
     }
+    /// <summary>The host's SVG renderer is not to be had: the icon is a blank bitmap of the size asked for.</summary>
+    public static Bitmap BitmapFromSvg(string svg, int width, int height) { return new Bitmap(System.Math.Max(1, width), System.Math.Max(1, height)); }
   }
 }

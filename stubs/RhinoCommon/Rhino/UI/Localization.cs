@@ -4,6 +4,8 @@ namespace Rhino.UI
   public static class Localization
   {
     public static string LocalizeString(string english, int contextId) => english;
+    /// <summary>The number as the program shows numbers (in English: invariant digits, up to 15 significant).</summary>
+    public static string FormatNumber(double value) => value.ToString("G15", System.Globalization.CultureInfo.InvariantCulture);
     public static string LocalizeString(string english, object assemblyOrObject, int contextId) => english;
     public static LocalizeStringPair LocalizeCommandOptionName(string english, int contextId) => new LocalizeStringPair(english, english);
     public static LocalizeStringPair LocalizeCommandOptionName(string english, object assemblyOrObject, int contextId) => new LocalizeStringPair(english, english);

@@ -8,6 +8,10 @@ namespace Rhino.UI
     Right = 2,
     Middle = 4,
     XButton1 = 8,
-    XButton2 = 16
+    XButton2 = 16,
+    /// <summary>The primary (usually left) button.</summary>
+    Primary = Left,
+    /// <summary>The alternate (usually right) button.</summary>
+    Alternate = Right
   }
 }

@@ -23,5 +23,7 @@ namespace Rhino.UI
     public virtual void OnHelp() { }
     public virtual Commands.Result RunScript(RhinoDoc doc, Commands.RunMode mode) { return Commands.Result.Success; }
     public uint DocumentRuntimeSerialNumber { get; internal set; }
+    /// <summary>Where a page sits in the Options dialog's list.</summary>
+    public enum PageType { Section = 0, Page = 1, Child = 2 }
   }
 }

@@ -10,5 +10,7 @@ namespace RMA.Rhino
     /// <summary>The main window: the stand-in host has none, so it has no handle.</summary>
     public MRhinoMainWindow MainWnd() { return MRhinoMainWindow.Instance; }
     public MRhinoDoc ActiveDoc() { return new MRhinoDoc(global::Rhino.RhinoDoc.ActiveDoc); }
+    /// <summary>Lets the windows handle their pending messages, then waits the given milliseconds.</summary>
+    public void Wait(int milliseconds) { System.Windows.Forms.Application.DoEvents(); System.Threading.Thread.Sleep(milliseconds); }
   }
 }

@@ -151,6 +151,13 @@ namespace Rhino.DocObjects.Tables
     public Guid AddTextDot(TextDot dot) { return Add(dot, null); }
     public Guid AddTextDot(TextDot dot, ObjectAttributes attributes) { return Add(dot, attributes); }
     public Guid AddTextDot(string text, Point3d location) { return Add(new TextDot(text, location), null); }
+    public Guid AddTextDot(string text, Point3d location, ObjectAttributes attributes) { return Add(new TextDot(text, location), attributes); }
+    /// <summary>A leader through the plane points (plane coordinates).</summary>
+    public Guid AddLeader(string text, Plane plane, IEnumerable<Point2d> points, ObjectAttributes attributes)
+    {
+      var leader = Leader.Create(text, plane, null, points.Select(p => plane.PointAt(p.X, p.Y)).ToArray());
+      return leader == null ? Guid.Empty : Add(leader, attributes);
+    }
 
     // ---- finding
     public RhinoObject FindId(Guid id) { return m_objects.FirstOrDefault(o => o.Id == id && !o.IsDeleted); }

@@ -13,6 +13,8 @@ namespace Rhino.Geometry.Collections
     public int Add(float s, float t) { m_mesh.m_tcs.Add(new Point2f(s, t)); return Count - 1; }
     public int Add(double s, double t) { return Add((float)s, (float)t); }
     public int Add(Point2f tc) { m_mesh.m_tcs.Add(tc); return Count - 1; }
+    /// <summary>Adds the point's X and Y as a texture coordinate.</summary>
+    public int Add(Point3d tc) { return Add(tc.X, tc.Y); }
     public bool AddRange(IEnumerable<Point2f> textureCoordinates) { m_mesh.m_tcs.AddRange(textureCoordinates); return true; }
     public bool SetTextureCoordinate(int index, Point2f tc) { if (index < 0 || index >= Count) return false; m_mesh.m_tcs[index] = tc; return true; }
     public bool SetTextureCoordinate(int index, float s, float t) { return SetTextureCoordinate(index, new Point2f(s, t)); }

@@ -15,6 +15,13 @@ namespace Rhino.Geometry.Collections
     public int Add(int red, int green, int blue) { return Add(Color.FromArgb(red, green, blue)); }
     public void Clear() { m_mesh.m_colors.Clear(); }
     public bool SetColor(int index, Color color) { m_mesh.m_colors[index] = color; return true; }
+    /// <summary>Gives every vertex the one colour.</summary>
+    public bool CreateMonotoneMesh(Color baseColor)
+    {
+      m_mesh.m_colors.Clear();
+      for (int i = 0; i < m_mesh.Vertices.Count; i++) m_mesh.m_colors.Add(baseColor);
+      return true;
+    }
     public IEnumerator<Color> GetEnumerator() { return m_mesh.m_colors.GetEnumerator(); }
     IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
   }

@@ -10,6 +10,32 @@ namespace Rhino.Geometry.Collections
     readonly Mesh m_mesh;
     internal MeshVertexList(Mesh mesh) { m_mesh = mesh; }
     public int Count => m_mesh.m_vertices.Count;
+    /// <summary>Removes the vertices no face uses (with their normals, colours and texture coordinates); answers how many.</summary>
+    public int CullUnused()
+    {
+      var m = m_mesh;
+      int n = m.m_vertices.Count;
+      var used = new bool[n];
+      foreach (var f in m.m_faces) { used[f.A] = used[f.B] = used[f.C] = used[f.D] = true; }
+      var map = new int[n];
+      int next = 0;
+      for (int i = 0; i < n; i++) map[i] = used[i] ? next++ : -1;
+      if (next == n) return 0;
+      System.Collections.Generic.List<T> Keep<T>(System.Collections.Generic.List<T> list)
+      {
+        if (list.Count != n) return list;
+        var kept = new System.Collections.Generic.List<T>(next);
+        for (int i = 0; i < n; i++) if (used[i]) kept.Add(list[i]);
+        return kept;
+      }
+      m.m_vertices = Keep(m.m_vertices); m.m_normals = Keep(m.m_normals); m.m_colors = Keep(m.m_colors); m.m_tcs = Keep(m.m_tcs);
+      for (int i = 0; i < m.m_faces.Count; i++)
+      {
+        var f = m.m_faces[i];
+        m.m_faces[i] = new MeshFace(map[f.A], map[f.B], map[f.C], map[f.D]);
+      }
+      return n - next;
+    }
     public bool UseDoublePrecisionVertices { get; set; }
     public Point3f this[int index]
     {

@@ -9,6 +9,15 @@ namespace Rhino.Geometry.Collections
     readonly NurbsCurve m_curve;
     internal NurbsCurveKnotList(NurbsCurve curve) { m_curve = curve; }
     public int Count => m_curve.m_knots.Length;
+    /// <summary>Clamped uniform knots with the given spacing, for the curve's degree and control point count.</summary>
+    public bool CreateUniformKnots(double knotSpacing)
+    {
+      if (knotSpacing <= 0) return false;
+      int degree = m_curve.Degree, cvs = m_curve.Points.Count;
+      for (int i = 0; i < Count; i++)
+        m_curve.m_knots[i] = knotSpacing * System.Math.Min(System.Math.Max(i - degree + 1, 0), cvs - degree);
+      return true;
+    }
     public double this[int index] { get { return m_curve.m_knots[index]; } set { m_curve.m_knots[index] = value; } }
     public int KnotMultiplicity(int index)
     {

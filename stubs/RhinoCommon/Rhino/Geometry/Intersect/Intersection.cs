@@ -50,6 +50,29 @@ namespace Rhino.Geometry.Intersect
       return SphereSphereIntersection.Circle;
     }
     /// <summary>Where the curve crosses the plane: sign changes of the sampled distance, refined by bisection.</summary>
+    /// <summary>Where the curve crosses the brep's planar faces (curve parameters, in order); other faces are not modelled.</summary>
+    public static bool CurveBrep(Curve curve, Brep brep, double tolerance, double angleTolerance, out double[] t)
+    {
+      t = new double[0];
+      if (curve == null || brep == null) return false;
+      var found = new System.Collections.Generic.List<double>();
+      foreach (var face in brep.Faces)
+      {
+        if (!face.TryGetPlane(out Plane plane, tolerance)) continue;
+        var events = CurvePlane(curve, plane, tolerance);
+        if (events == null) continue;
+        foreach (var e in events)
+        {
+          if (!face.ClosestPoint(e.PointA, out double u, out double v)) continue;
+          if (face.IsPointOnFace(u, v) == PointFaceRelation.Exterior) continue;
+          if (found.Exists(x => curve.PointAt(x).DistanceTo(e.PointA) <= tolerance)) continue;
+          found.Add(e.ParameterA);
+        }
+      }
+      found.Sort();
+      t = found.ToArray();
+      return true;
+    }
     public static CurveIntersections CurvePlane(Curve curve, Plane plane, double tolerance)
     {
       if (curve == null || !plane.IsValid) return null;

@@ -4,6 +4,8 @@ namespace Rhino.Input.Custom
   public class OptionDouble
   {
     public OptionDouble(double initialValue) { CurrentValue = initialValue; }
+    /// <summary>The value holds nothing to release.</summary>
+    public void Dispose() { }
     public OptionDouble(double initialValue, double lowerLimit, double upperLimit)
     {
       CurrentValue = initialValue; LowerLimit = lowerLimit; UpperLimit = upperLimit; HasLower = HasUpper = true;

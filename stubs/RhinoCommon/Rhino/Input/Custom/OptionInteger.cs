@@ -4,6 +4,8 @@ namespace Rhino.Input.Custom
   public class OptionInteger
   {
     public OptionInteger(int initialValue) { CurrentValue = initialValue; }
+    /// <summary>The value holds nothing to release.</summary>
+    public void Dispose() { }
     public OptionInteger(int initialValue, int lowerLimit, int upperLimit)
     {
       CurrentValue = initialValue; LowerLimit = lowerLimit; UpperLimit = upperLimit; HasLower = HasUpper = true;

@@ -36,6 +36,33 @@ namespace Rhino.Runtime.Notifications
     {
       OnCollectionChanged(new NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Reset));
     }
+    int m_suspended;
+    bool m_changed_while_suspended;
+    /// <summary>Adds the items not in the set yet, in order.</summary>
+    public void AddRange(System.Collections.Generic.IEnumerable<T> items)
+    {
+      foreach (var item in items.ToList()) Add(item);
+    }
+    /// <summary>Removes the items.</summary>
+    public void RemoveRange(System.Collections.Generic.IEnumerable<T> items)
+    {
+      foreach (var item in items.ToList()) Remove(item);
+    }
+    /// <summary>Holds back change reports until ResumeNotifications; then one reset is reported if anything changed.</summary>
+    public void SuspendNotifications() { m_suspended++; }
+    public void ResumeNotifications()
+    {
+      if (m_suspended > 0 && --m_suspended == 0 && m_changed_while_suspended)
+      {
+        m_changed_while_suspended = false;
+        OnCollectionChanged(new NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Reset));
+      }
+    }
+    protected override void OnCollectionChanged(NotifyCollectionChangedEventArgs e)
+    {
+      if (m_suspended > 0) { m_changed_while_suspended = true; return; }
+      base.OnCollectionChanged(e);
+    }
     /// <summary>Orders the items by the key.</summary>
     public void Sort<TKey>(Func<T, TKey> keySelector, bool descending)
     {

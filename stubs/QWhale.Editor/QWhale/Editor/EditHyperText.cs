@@ -1,0 +1,8 @@
+// Stands in for the editor's hypertext settings (SyntaxEdit.HyperText).
+namespace QWhale.Editor
+{
+    public class EditHyperText
+    {
+        public bool HighlightHyperText { get; set; }
+    }
+}

@@ -1,0 +1,10 @@
+// Stands in for the editor's selection (SyntaxEdit.Selection); formatting leaves the text as it is.
+namespace QWhale.Editor
+{
+    public class EditSelection
+    {
+        public void SmartFormatDocument()
+        {
+        }
+    }
+}

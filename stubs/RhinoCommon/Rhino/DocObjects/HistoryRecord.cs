@@ -1,0 +1,22 @@
+// Stand-in for the host's history record: the values a command stores, by slot, to rebuild its result later.
+using System;
+using System.Collections.Generic;
+
+namespace Rhino.DocObjects
+{
+  public class HistoryRecord : IDisposable
+  {
+    internal readonly Dictionary<int, object> m_values = new Dictionary<int, object>();
+    public HistoryRecord(Commands.Command command, int version) { Command = command; Version = version; }
+    internal Commands.Command Command { get; }
+    internal int Version { get; }
+    public bool SetInt(int id, int value) { m_values[id] = value; return true; }
+    public bool SetInts(int id, IEnumerable<int> values) { m_values[id] = new List<int>(values).ToArray(); return true; }
+    public bool SetBool(int id, bool value) { m_values[id] = value; return true; }
+    public bool SetDouble(int id, double value) { m_values[id] = value; return true; }
+    public bool SetString(int id, string value) { m_values[id] = value; return true; }
+    public bool SetGuid(int id, Guid value) { m_values[id] = value; return true; }
+    public bool SetObjRef(int id, ObjRef value) { m_values[id] = value; return true; }
+    public void Dispose() { }
+  }
+}

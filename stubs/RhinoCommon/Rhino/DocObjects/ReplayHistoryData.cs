@@ -1,0 +1,31 @@
+// Stand-in for the data a command gets to replay its history record.
+using System;
+
+namespace Rhino.DocObjects
+{
+  public class ReplayHistoryData : IDisposable
+  {
+    readonly HistoryRecord m_record;
+    internal ReplayHistoryData(RhinoDoc doc, HistoryRecord record, RhinoObject[] results)
+    {
+      Document = doc; m_record = record;
+      Results = Array.ConvertAll(results ?? new RhinoObject[0], o => new ReplayHistoryResult(doc, o));
+    }
+    public RhinoDoc Document { get; }
+    public int HistoryVersion => m_record.Version;
+    public ReplayHistoryResult[] Results { get; }
+    bool TryGet<T>(int id, out T value)
+    {
+      if (m_record.m_values.TryGetValue(id, out var o) && o is T t) { value = t; return true; }
+      value = default(T); return false;
+    }
+    public bool TryGetInt(int id, out int value) { return TryGet(id, out value); }
+    public bool TryGetInts(int id, out int[] values) { return TryGet(id, out values); }
+    public bool TryGetBool(int id, out bool value) { return TryGet(id, out value); }
+    public bool TryGetDouble(int id, out double value) { return TryGet(id, out value); }
+    public bool TryGetString(int id, out string value) { return TryGet(id, out value); }
+    public bool TryGetGuid(int id, out Guid value) { return TryGet(id, out value); }
+    public ObjRef GetRhinoObjRef(int id) { TryGet(id, out ObjRef value); return value; }
+    public void Dispose() { }
+  }
+}

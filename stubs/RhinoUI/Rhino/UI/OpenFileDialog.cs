@@ -1,0 +1,22 @@
+// Stand-in for the host's file-open dialog, shown through Eto (a headless platform answers it).
+namespace Rhino.UI
+{
+  public class OpenFileDialog
+  {
+    /// <summary>Filters as "Name (*.ext)|*.ext|..." pairs.</summary>
+    public string Filter { get; set; }
+    public string DefaultExt { get; set; }
+    public string FileName { get; set; }
+    public string Title { get; set; }
+    public bool ShowOpenDialog()
+    {
+      var dialog = new Eto.Forms.OpenFileDialog { Title = Title, FileName = FileName };
+      var parts = (Filter ?? string.Empty).Split('|');
+      for (int i = 0; i + 1 < parts.Length; i += 2)
+        dialog.Filters.Add(new Eto.Forms.FileFilter(parts[i], parts[i + 1].Split(';')));
+      if (dialog.ShowDialog((Eto.Forms.Control)null) != Eto.Forms.DialogResult.Ok) return false;
+      FileName = dialog.FileName;
+      return true;
+    }
+  }
+}
