@@ -331,12 +331,6 @@ namespace Commands.Commands.GlobalEdgeContinuity
 
 namespace Commands.Commands.ImportExportSettings
 {
-
-	interface ICopyInstruction
-	{
-		string Path { get; }
-		bool Resolve(string path);
-	}
 	interface IOptionBundle
 	{
 		string Name { get; set; }

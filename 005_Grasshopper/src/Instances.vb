@@ -229,5 +229,70 @@ Namespace Grasshopper
       RedrawAll()
     End Sub
 #End Region
+#Region "additional services"
+    ''' <summary>
+    ''' Gets the window dialogs of the editor are shown over: the active form, else the editor.
+    ''' </summary>
+    Public Shared ReadOnly Property ActiveWindow As IWin32Window
+      Get
+        If Form.ActiveForm IsNot Nothing Then Return Form.ActiveForm
+        Return m_documentEditor
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' Gets the Eto window of the editor. The editor here is a Windows Forms window, so Eto
+    ''' dialogs have no Eto owner and this is Nothing.
+    ''' </summary>
+    Public Shared ReadOnly Property EtoDocumentEditor As Eto.Forms.Window
+      Get
+        Return Nothing
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' Redraws the views of every open host document.
+    ''' </summary>
+    Public Shared Sub RedrawAllDocumentsViewports(ByVal force As Boolean)
+      For Each doc As Rhino.RhinoDoc In Rhino.RhinoDoc.OpenDocuments()
+        doc.Views.Redraw()
+      Next
+    End Sub
+
+    ''' <summary>
+    ''' Tells every loaded document that it is unloaded, so its objects let go of host data.
+    ''' </summary>
+    Public Shared Sub UnloadAllObjects()
+      If Not IsDocumentServer Then Return
+      For Each doc As GH_Document In DocumentServer
+        doc.Context = GH_DocumentContext.Unloaded
+      Next
+    End Sub
+
+    Private Shared m_markovChain As GH_MarkovChain
+    Public Shared ReadOnly Property IsMarkovChain As Boolean
+      Get
+        Return m_markovChain IsNot Nothing
+      End Get
+    End Property
+    ''' <summary>
+    ''' Gets the chain that learns which objects follow each other, made on first use.
+    ''' </summary>
+    Public Shared ReadOnly Property MarkovChain As GH_MarkovChain
+      Get
+        If m_markovChain Is Nothing Then m_markovChain = New GH_MarkovChain()
+        Return m_markovChain
+      End Get
+    End Property
+
+    Private Shared m_myTypes As Type()
+    ''' <summary>
+    ''' Gets the public types of this assembly.
+    ''' </summary>
+    Public Shared Function MyTypes() As Type()
+      If m_myTypes Is Nothing Then m_myTypes = GetType(Instances).Assembly.GetExportedTypes()
+      Return m_myTypes
+    End Function
+#End Region
   End Class
 End Namespace

@@ -87,13 +87,13 @@ namespace FieldComponents
           solver = GH_DifferentialSolver.Euler; 
           break;
         case 2:
-          solver = GH_DifferentialSolver.RungeKuttaSecond; 
+          solver = GH_DifferentialSolver.RungeKutta2; 
           break;
         case 3:
-          solver = GH_DifferentialSolver.RungeKuttaThird; 
+          solver = GH_DifferentialSolver.RungeKutta3; 
           break;
         case 4:
-          solver = GH_DifferentialSolver.RungeKuttaFourth; 
+          solver = GH_DifferentialSolver.RungeKutta4; 
           break;
         default:
           this.AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Invalid solver type");

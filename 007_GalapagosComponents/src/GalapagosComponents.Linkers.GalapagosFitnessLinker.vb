@@ -17,6 +17,13 @@ Public Class GalapagosFitnessLinker
   Private m_source As GalapagosObject
   Private m_target As IGH_Param
 
+  Public Sub New(ByVal canvas As GH_Canvas, ByVal e As GH_CanvasMouseEvent, ByVal source As GalapagosObject)
+    MyBase.New(canvas, e)
+    m_source = source
+    m_point = New PointF(Single.NaN, Single.NaN)
+    AddHandler m_canvas.CanvasPostPaintObjects, AddressOf Canvas_PostPaintObjects
+  End Sub
+
   Public Overrides Sub Destroy()
     m_canvas.StopAutoPan()
     RemoveHandler m_canvas.CanvasPostPaintObjects, AddressOf Canvas_PostPaintObjects

@@ -24,8 +24,11 @@ Public Class GalapagosGenomeLinker
     Remove
   End Enum
 
-  Public Sub New()
-    MyBase.New()
+  Public Sub New(ByVal canvas As GH_Canvas, ByVal e As GH_CanvasMouseEvent, ByVal source As GalapagosObject)
+    MyBase.New(canvas, e)
+    m_source = source
+    m_point = New PointF(Single.NaN, Single.NaN)
+    AddHandler m_canvas.CanvasPostPaintObjects, AddressOf Canvas_PostPaintObjects
   End Sub
 
   Public Overrides Sub Destroy()

@@ -790,6 +790,96 @@ Public Class GalapagosEditor
     End Sub
 #End Region
 
+#Region "Solver Runs"
+    ''' <summary>
+    ''' Runs the evolutionary solver: founders around adam (or around the current gene values)
+    ''' spread by deviation, then one generation after another until the solver ends or the run is
+    ''' aborted. A Mutate click adds its noise to the next generation only.
+    ''' </summary>
+    Private Sub StartGASolver(adam As GP_Genome, deviation As Double)
+        Call CreateEvolutionUI()
+        If (Not BeginRun()) Then Exit Sub
+        If (adam Is Nothing) Then adam = m_delegate.CreateGenome()
+
+        Dim solver As New Evolution.GP_Solver(m_settings, AddressOf m_delegate.ComputeFitness, AddressOf AbortDelegate)
+        AddHandler solver.GenomeSolved, AddressOf GenomeSolved
+        Try
+            Dim result As GP_SolverInstruction = GP_SolverInstruction.[continue]
+            If (solver.CreateFounders(adam, deviation) = GP_ComputationResult.abort) Then result = GP_SolverInstruction.abort
+            While (result = GP_SolverInstruction.[continue]) AndAlso (Not m_abort)
+                m_GA_Species.SetStatistics(solver.Statistics)
+                result = solver.Evolve(m_mutate)
+                m_mutate = 0
+            End While
+
+            m_GA_Species.SetStatistics(solver.Statistics)
+            txtRecord.Text = solver.Species.CreateDescription()
+            Call EndRun(solver.Species.FittestGenome)
+        Finally
+            RemoveHandler solver.GenomeSolved, AddressOf GenomeSolved
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Runs simulated annealing: the first track starts at adam (or at the current gene values),
+    ''' every later one anywhere in the gene ranges, until a track reaches the fitness goal or the
+    ''' run is aborted. Next Track ends the running track only.
+    ''' </summary>
+    Private Sub StartSASolver(adam As GP_Genome)
+        Call CreateAnnealingUI()
+        If (Not BeginRun()) Then Exit Sub
+        If (adam Is Nothing) Then adam = m_delegate.CreateGenome()
+
+        Dim solver As New Annealing.GP_Solver(m_settings, AddressOf m_delegate.ComputeFitness, AddressOf AbortDelegate)
+        AddHandler solver.GenomeSolved, AddressOf GenomeSolved
+        m_SA_TrackDisplay.History = solver.Track
+        Try
+            Dim start As GP_Genome = adam
+            Do
+                m_nextTrack = False
+                Dim result As GP_SolverInstruction = solver.RunTrack(start)
+                If (result = GP_SolverInstruction.complete) OrElse (m_abort) Then Exit Do
+                start = Annealing.GP_Solver.RandomGenome(adam)
+            Loop
+
+            Call EndRun(solver.FittestGenome)
+        Finally
+            RemoveHandler solver.GenomeSolved, AddressOf GenomeSolved
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Links the genes and the fitness of the owner and resets the run state; False (and the
+    ''' editor back in editing mode) when there is nothing to solve.
+    ''' </summary>
+    Private Function BeginRun() As Boolean
+        Call CreateFitnessDelegate()
+        If (m_delegate Is Nothing) Then
+            Call EnableEditorMode()
+            Return False
+        End If
+
+        m_abort = False
+        m_nextTrack = False
+        m_mutate = 0
+        m_fitness = Double.MinValue
+        m_start = Date.Now
+        m_running = True
+        Call SetViewportDisplay()
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Puts the fittest genome of the run back on the genes and returns to editing mode.
+    ''' </summary>
+    Private Sub EndRun(best As GP_Genome)
+        m_running = False
+        Call ResetViewportDisplay()
+        If (best IsNot Nothing) Then Call m_delegate.ComputeFitness(best)
+        Call EnableEditorMode()
+    End Sub
+#End Region
+
 #Region "Evolution Callbacks"
     Private Sub GenomeSolved(sender As Object, e As GP_GenomeSolvedEventArgs)
 

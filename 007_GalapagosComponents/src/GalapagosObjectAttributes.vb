@@ -62,6 +62,14 @@ Public Class GalapagosObjectAttributes
         End If
     End Sub
 
+    ''' <summary>
+    ''' The node is 150 by 40 units at its pivot; the boxes and grips derive from these bounds.
+    ''' </summary>
+    Protected Overrides Sub Layout()
+        m_objectBounds = New RectangleF(Pivot, New SizeF(150, 40))
+        Bounds = m_objectBounds
+    End Sub
+
     Private Enum GP_TooltipMode
         none
         genes

@@ -42,7 +42,7 @@ Public Class Galapagos_NumericSettingsUI
     ''' <summary>
     ''' This hides the property from the designer's Properties window.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
+    <System.ComponentModel.Browsable(False)>
     Public Property Solversettings As GP_SolverSettings
         Get
             Return m_settings

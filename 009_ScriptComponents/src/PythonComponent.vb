@@ -23,11 +23,11 @@ Public Class PythonComponent
 
 
 	Protected Overrides Sub RegisterInputParams(ByVal pManager As GH_Component.GH_InputParamManager)
-		Dim numberParam As Parameters.Param_String = pManager.Register_StringParam("code", "C", "the python code")
+		pManager.Register_StringParam("code", "C", "the python code")
 	End Sub
 
 	Protected Overrides Sub RegisterOutputParams(ByVal pManager As GH_Component.GH_OutputParamManager)
-		Dim param As Parameters.Param_GenericObject = pManager.Register_GenericParam("Result", "rc", "whatever")
+		pManager.Register_GenericParam("Result", "rc", "whatever")
 	End Sub
 
 	Protected Overrides Sub SolveInstance(ByVal DA As IGH_DataAccess)

@@ -5,8 +5,8 @@ Imports Grasshopper.Kernel
 Imports System.Windows.Forms
 Imports GH_IO.Serialization
 
-Public Class SourceData
-  Implements GH_IO.GH_ISerializable, IComparable(Of SourceData)
+Public Class ScriptSource
+  Implements GH_IO.GH_ISerializable, IComparable(Of ScriptSource)
 
   Public ScriptCode As String
   Public AdditionalCode As String
@@ -72,7 +72,7 @@ Public Class SourceData
   ''' other must not be Nothing. Nothing sorts before any string, and string comparison is
   ''' culture-sensitive.
   ''' </summary>
-  Public Function CompareTo(ByVal other As SourceData) As Integer Implements IComparable(Of SourceData).CompareTo
+  Public Function CompareTo(ByVal other As ScriptSource) As Integer Implements IComparable(Of ScriptSource).CompareTo
     ' Check User Script
     If ScriptCode Is Nothing Then
       If other.ScriptCode IsNot Nothing Then Return -1
@@ -102,8 +102,21 @@ Public Class SourceData
     Return 0
   End Function
 
-  Public Function Duplicate() As SourceData
-    Dim sd As New SourceData
+  ''' <summary>
+  ''' Writes what decides the compiled assembly (the code, the additional code and the
+  ''' references) for the component's source hash.
+  ''' </summary>
+  Public Sub WriteHashData(ByVal writer As BinaryWriter)
+    writer.Write(If(ScriptCode, String.Empty))
+    writer.Write(If(AdditionalCode, String.Empty))
+    writer.Write(References.Count)
+    For Each ref As String In References
+      writer.Write(If(ref, String.Empty))
+    Next
+  End Sub
+
+  Public Function Duplicate() As ScriptSource
+    Dim sd As New ScriptSource
     sd.ScriptCode = ScriptCode
     sd.AdditionalCode = AdditionalCode
     ' The duplicate gets its own list, so changing it does not affect this instance.

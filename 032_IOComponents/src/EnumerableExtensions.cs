@@ -42,6 +42,32 @@ namespace IOComponents
         }
 
         /// <summary>
+        /// As <see cref="TakeWhileIsNotEscapeKeyDown{TSource}(IEnumerable{TSource}, IGH_DocumentObject)"/>,
+        /// with the abort request checked before every <paramref name="interval"/>-th item only.
+        /// </summary>
+        internal static IEnumerable<TSource> TakeWhileIsNotEscapeKeyDown<TSource>(this IEnumerable<TSource> source, IGH_DocumentObject documentObject, int interval)
+        {
+            if (source == null)
+            {
+                throw new ArgumentNullException("source");
+            }
+            if (documentObject == null)
+            {
+                throw new ArgumentNullException("documentObject");
+            }
+            var document = documentObject.OnPingDocument();
+            int count = 0;
+            foreach (var item in source)
+            {
+                if (count++ % Math.Max(1, interval) == 0 && (document?.AbortRequested ?? false))
+                {
+                    break;
+                }
+                yield return item;
+            }
+        }
+
+        /// <summary>
         /// Merges two sequences of values by combining elements at the same indices,
         /// using the last element in the shortest sequence when necessary.
         /// </summary>

@@ -154,9 +154,10 @@ namespace IOComponents
     #region Data access
     /// <summary>
     /// Reads the input named <paramref name="name"/>. An input that is not present, or that holds
-    /// no data, gives the default value. False when the data could not be read.
+    /// no data, gives null. False when the data could not be read. Values of a structure type are
+    /// read as nullable values.
     /// </summary>
-    protected bool TryGetData<T>(IGH_DataAccess DA, string name, out T value)
+    protected bool TryGetData<T>(IGH_DataAccess DA, string name, out T value) where T : class
     {
       value = default;
       int index = Params.IndexOfInputParam(name);
@@ -170,12 +171,21 @@ namespace IOComponents
     }
 
     /// <inheritdoc cref="TryGetData{T}(IGH_DataAccess, string, out T)"/>
+    /// <remarks>Enumerations are read from integers.</remarks>
     protected bool TryGetData<T>(IGH_DataAccess DA, string name, out T? value) where T : struct
     {
       value = default;
       int index = Params.IndexOfInputParam(name);
       if (index < 0) return true;
       if (Params.Input[index].VolatileData.IsEmpty) return true;
+
+      if (typeof(T).IsEnum)
+      {
+        int number = default;
+        if (!DA.GetData(index, ref number)) return false;
+        value = (T) Enum.ToObject(typeof(T), number);
+        return true;
+      }
 
       T data = default;
       if (!DA.GetData(index, ref data)) return false;
@@ -195,18 +205,54 @@ namespace IOComponents
     protected bool TryGetDataList<T>(IGH_DataAccess DA, string name, out T[] list)
     {
       list = default;
-      if (!TryGetDataList(DA, name, out List<T> items, true)) return false;
-      list = items?.ToArray();
+      int index = Params.IndexOfInputParam(name);
+      if (index < 0) return true;
+      if (!ReadList(DA, index, out List<T> items)) return Params.Input[index].VolatileData.IsEmpty;
+      list = items.ToArray();
       return true;
     }
 
     /// <inheritdoc cref="TryGetDataList{T}(IGH_DataAccess, string, out T[])"/>
-    protected bool TryGetDataList<T>(IGH_DataAccess DA, string name, out List<T> list, bool keepNulls = true)
+    /// <param name="asList">Only sets this form apart from the array form where a call says <c>out var</c>.</param>
+    protected bool TryGetDataList<T>(IGH_DataAccess DA, string name, out List<T> list, bool asList = true)
     {
       list = default;
       int index = Params.IndexOfInputParam(name);
       if (index < 0) return true;
+      if (!ReadList(DA, index, out List<T> items)) return Params.Input[index].VolatileData.IsEmpty;
+      list = items;
+      return true;
+    }
 
+    /// <summary>
+    /// Reads the list input named <paramref name="name"/>. False, with no list, when the input is
+    /// not present or its data could not be read.
+    /// </summary>
+    protected bool GetDataList<T>(IGH_DataAccess DA, string name, out List<T> list)
+    {
+      list = null;
+      int index = Params.IndexOfInputParam(name);
+      return index >= 0 && ReadList(DA, index, out list);
+    }
+
+    /// <inheritdoc cref="GetDataList{T}(IGH_DataAccess, string, out List{T})"/>
+    /// <param name="asArray">Only sets this form apart from the list form where a call says <c>out var</c>.</param>
+    protected bool GetDataList<T>(IGH_DataAccess DA, string name, out T[] list, bool asArray = true)
+    {
+      list = null;
+      int index = Params.IndexOfInputParam(name);
+      if (index < 0 || !ReadList(DA, index, out List<T> items)) return false;
+      list = items.ToArray();
+      return true;
+    }
+
+    /// <summary>
+    /// The items of input <paramref name="index"/>; nullable item types are read as their
+    /// underlying type, with null for items that are not set or do not convert.
+    /// </summary>
+    static bool ReadList<T>(IGH_DataAccess DA, int index, out List<T> list)
+    {
+      list = null;
       if (Nullable.GetUnderlyingType(typeof(T)) is Type underlying)
       {
         var args = new object[] { DA, index, null };
@@ -216,7 +262,7 @@ namespace IOComponents
       }
 
       var items = new List<T>();
-      if (!DA.GetDataList(index, items)) return Params.Input[index].VolatileData.IsEmpty;
+      if (!DA.GetDataList(index, items)) return false;
       list = items;
       return true;
     }
@@ -244,11 +290,14 @@ namespace IOComponents
     /// Writes the output named <paramref name="name"/>. The value is computed only when the output
     /// is present.
     /// </summary>
+    /// <remarks>Enumerations are written as integers.</remarks>
     protected bool TrySetData<T>(IGH_DataAccess DA, string name, Func<T> value)
     {
       int index = Params.IndexOfOutputParam(name);
       if (index < 0) return false;
-      return DA.SetData(index, value());
+      object data = value();
+      if (data is Enum enumeration) data = Convert.ToInt32(enumeration);
+      return DA.SetData(index, data);
     }
 
     /// <inheritdoc cref="TrySetData{T}(IGH_DataAccess, string, Func{T})"/>
@@ -259,12 +308,20 @@ namespace IOComponents
       return DA.SetDataList(index, list());
     }
 
-    /// <inheritdoc cref="TrySetData{T}(IGH_DataAccess, string, Func{T})"/>
-    protected bool TrySetDataTree(IGH_DataAccess DA, string name, Func<Grasshopper.Kernel.Data.IGH_DataTree> tree)
+    /// <summary>
+    /// Writes the output named <paramref name="name"/> as a tree: one branch a list, on the paths
+    /// {iteration;0}, {iteration;1}... The branches are computed only when the output is present.
+    /// </summary>
+    protected bool TrySetDataTree<T>(IGH_DataAccess DA, string name, Func<IEnumerable<IEnumerable<T>>> branches)
     {
       int index = Params.IndexOfOutputParam(name);
       if (index < 0) return false;
-      return DA.SetDataTree(index, tree());
+
+      var tree = new Grasshopper.DataTree<T>();
+      int branch = 0;
+      foreach (var items in branches() ?? Enumerable.Empty<IEnumerable<T>>())
+        tree.AddRange(items ?? Enumerable.Empty<T>(), new Grasshopper.Kernel.Data.GH_Path(DA.Iteration, branch++));
+      return DA.SetDataTree(index, tree);
     }
 
     /// <summary>

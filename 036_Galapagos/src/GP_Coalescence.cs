@@ -2,7 +2,7 @@ using System;
 using System.ComponentModel;
 using System.Xml;
 
-namespace Galapagos
+namespace Galapagos.Solvers
 {
     /// <summary>
     /// Defines how two parent genomes are combined into one offspring genome.

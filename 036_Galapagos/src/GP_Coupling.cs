@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Xml;
 
-namespace Galapagos
+namespace Galapagos.Solvers
 {
     /// <summary>
     /// A coupling object. Contains two elements, the mother and the father.

@@ -2,7 +2,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 
-namespace Galapagos
+namespace Galapagos.Solvers
 {
 	/// <summary>
 	/// Summary description for GP_EvolutionarySolver.

@@ -1,7 +1,7 @@
 using System;
 using System.Text;
 
-namespace Galapagos {
+namespace Galapagos.Solvers {
 
 	/// <summary>
 	/// Fitness statistics for population of genomes.

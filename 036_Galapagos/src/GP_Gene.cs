@@ -2,7 +2,7 @@ using System;
 using System.Windows.Forms;
 using System.Diagnostics;
 
-namespace Galapagos
+namespace Galapagos.Solvers
 {
     //---------------------------------------------------------------------
     [DebuggerDisplay("{DebuggerDisplay}")]

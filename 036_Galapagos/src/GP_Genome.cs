@@ -4,7 +4,7 @@ using System.Diagnostics;
 using System.ComponentModel;
 using System.Collections.Generic;
 
-namespace Galapagos {
+namespace Galapagos.Solvers {
 	/// <summary>
 	/// Genome class, modeling organism.
 	/// </summary>

@@ -1,6 +1,6 @@
 using System;
 
-namespace Galapagos
+namespace Galapagos.Solvers
 {
 	/// <summary>
 	/// Summary description for GP_GenomeSolverEventArgs.

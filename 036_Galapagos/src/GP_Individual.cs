@@ -1,4 +1,4 @@
-namespace Galapagos
+namespace Galapagos.Solvers
 {
     //-----------------------------------------------------------------------
     public enum GP_CouplingAlgorithm

@@ -3,7 +3,7 @@ using System.ComponentModel;
 using System.Drawing;
 using System.Xml;
 
-namespace Galapagos
+namespace Galapagos.Solvers
 {
     /// <summary>
     /// Defines various aspects of the evolution process, mostly related to mutations.

@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 
-namespace Galapagos {
+namespace Galapagos.Solvers {
 	/// <summary>
 	/// Models a Genetic Programming population of candidate solutions.
 	/// The population is a list of competing candidates (genomes).

@@ -1,6 +1,6 @@
 using System.Collections.Generic;
 
-namespace Galapagos
+namespace Galapagos.Solvers
 {
     /// <summary>
     /// A list of populations.

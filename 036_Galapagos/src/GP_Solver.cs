@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 
-namespace Galapagos
+namespace Galapagos.Solvers
 {
     //--------------------------------------------------------------------
     /// <summary>

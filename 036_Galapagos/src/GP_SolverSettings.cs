@@ -9,7 +9,7 @@ using System.Globalization;
 
 //---------------------------------------------------------------------------------------------
 
-namespace Galapagos
+namespace Galapagos.Solvers
 {
     //---------------------------------------------------------------------------------------------
     public class GP_SolverSettings 
@@ -49,6 +49,24 @@ namespace Galapagos
         /// reached.
         /// </summary>
         private double m_threshold;
+        /// <summary>
+        /// Which solver the editor starts: the evolutionary one or simulated annealing.
+        /// </summary>
+        private GP_SolverType m_solver = GP_SolverType.Evolutionary;
+        private TimeSpan m_runtime_limit = new TimeSpan(12, 0, 0);
+        private bool m_use_runtime_limit;
+        /// <summary>
+        /// Starting temperature of every annealing track, as a percentage of the gene ranges.
+        /// </summary>
+        private int m_sa_energy;
+        /// <summary>
+        /// Factor the annealing temperature is multiplied with after each step.
+        /// </summary>
+        private double m_sa_decay;
+        /// <summary>
+        /// Percentage of the genes that change in each annealing step (at least one does).
+        /// </summary>
+        private int m_sa_drift;
         //---------------------------------------------------------------------------------------------
         private List<GP_Coupling   > m_coupling    = new List<GP_Coupling   >();
         private List<GP_Mutation   > m_mutations   = new List<GP_Mutation   >();
@@ -73,6 +91,12 @@ namespace Galapagos
             m_threshold        = other.m_threshold       ;
             m_fruitless_limit  = other.m_fruitless_limit ;
             m_generation_limit = other.m_generation_limit;
+            m_solver           = other.m_solver;
+            m_runtime_limit    = other.m_runtime_limit;
+            m_use_runtime_limit = other.m_use_runtime_limit;
+            m_sa_energy        = other.m_sa_energy;
+            m_sa_decay         = other.m_sa_decay;
+            m_sa_drift         = other.m_sa_drift;
             // The lists were just created and are already empty, so these calls do nothing in
             // practice.
             m_coupling   .Clear();
@@ -108,6 +132,9 @@ namespace Galapagos
                 // never ends the run.
                 retval.m_target                  = double.PositiveInfinity;
                 retval.m_threshold               = double.NaN;
+                retval.m_sa_energy               = 100;
+                retval.m_sa_decay                = 0.95;
+                retval.m_sa_drift                = 25;
                 retval.m_coupling                = new List<GP_Coupling   >();
                 // Three coupling entries, so CreateCouples splits a generation of 50 into 16, 16
                 // and 18 couples.
@@ -223,7 +250,7 @@ namespace Galapagos
                 }
                 return fitness <= m_threshold;
             }
-            return Math.Abs( fitness - m_threshold ) < 1e-16;
+            return Math.Abs( fitness - m_target ) < 1e-16;
         }
         //---------------------------------------------------------------------------------------------
         internal double RemapFitness(double fitness)
@@ -266,6 +293,51 @@ namespace Galapagos
         public List<GP_Coupling> Coupling
         {
             get { return m_coupling; }
+        }
+        //---------------------------------------------------------------------------------------------
+        // The editor's names of the evolutionary settings above.
+        public int GA_InitialBoost       { get { return InitialBoost; }       set { InitialBoost = value; } }
+        public int GA_InitialSize        { get { return SizeInitial; }        set { SizeInitial = value; } }
+        public int GA_MinimumSize        { get { return SizeMinimum; }        set { SizeMinimum = value; } }
+        public int GA_FruitlessLimit     { get { return FruitlessLimit; }     set { FruitlessLimit = value; } }
+        public int GA_MaintainPercentage { get { return MaintainPercentage; } set { MaintainPercentage = value; } }
+        public int GA_InbreedingFactor   { get { return InbreedingFactor; }   set { InbreedingFactor = value; } }
+        public List<GP_Coupling> GA_Coupling { get { return m_coupling; } }
+        //---------------------------------------------------------------------------------------------
+        public GP_SolverType Solver
+        {
+            get { return m_solver; }
+            set { m_solver = value; }
+        }
+        //---------------------------------------------------------------------------------------------
+        public TimeSpan RuntimeLimit
+        {
+            get { return m_runtime_limit; }
+            set { m_runtime_limit = value; }
+        }
+        //---------------------------------------------------------------------------------------------
+        public bool UseRuntimeLimit
+        {
+            get { return m_use_runtime_limit; }
+            set { m_use_runtime_limit = value; }
+        }
+        //---------------------------------------------------------------------------------------------
+        public int SA_InitialEnergy
+        {
+            get { return m_sa_energy; }
+            set { m_sa_energy = Math.Max(0, Math.Min(100, value)); }
+        }
+        //---------------------------------------------------------------------------------------------
+        public double SA_EnergyDecay
+        {
+            get { return m_sa_decay; }
+            set { m_sa_decay = value; }
+        }
+        //---------------------------------------------------------------------------------------------
+        public int SA_DriftRate
+        {
+            get { return m_sa_drift; }
+            set { m_sa_drift = Math.Max(0, Math.Min(100, value)); }
         }
         //---------------------------------------------------------------------------------------------
         public List<GP_Mutation> Mutations
@@ -314,6 +386,12 @@ namespace Galapagos
                 // back exactly.
                 w.WriteElementString("target", String.Format("{0:R}", m_target));
                 w.WriteElementString("threshold", String.Format("{0:R}", m_threshold));
+                w.WriteElementString("solver", ((int)m_solver).ToString());
+                w.WriteElementString("runtime_limit", m_runtime_limit.Ticks.ToString());
+                w.WriteElementString("use_runtime_limit", m_use_runtime_limit.ToString());
+                w.WriteElementString("sa_energy", m_sa_energy.ToString());
+                w.WriteElementString("sa_decay", String.Format("{0:R}", m_sa_decay));
+                w.WriteElementString("sa_drift", m_sa_drift.ToString());
                 
                 // Each count comes before its numbered child elements, because Deserialize reads
                 // the count to know how many coupling_N elements to look for.
@@ -372,6 +450,12 @@ namespace Galapagos
             m_maintain          = d.m_maintain;
             m_target            = d.m_target;
             m_threshold         = d.m_threshold;
+            m_solver            = d.m_solver;
+            m_runtime_limit     = d.m_runtime_limit;
+            m_use_runtime_limit = d.m_use_runtime_limit;
+            m_sa_energy         = d.m_sa_energy;
+            m_sa_decay          = d.m_sa_decay;
+            m_sa_drift          = d.m_sa_drift;
             // The lists are taken over from a fresh Default instance; they are not shared with any
             // other settings object.
             m_coupling          = d.m_coupling;
@@ -407,6 +491,19 @@ namespace Galapagos
                     // invariant culture.
                     ParseXmlDouble(node, "target", ref m_target);
                     ParseXmlDouble(node, "threshold", ref m_threshold);
+                    int solver = (int)m_solver;
+                    ParseXmlInteger(node, "solver", ref solver);
+                    m_solver = (GP_SolverType)solver;
+                    XmlNode runtime = node.SelectSingleNode("runtime_limit");
+                    long ticks;
+                    if (runtime != null && long.TryParse(runtime.InnerText, out ticks))
+                    {
+                        m_runtime_limit = new TimeSpan(ticks);
+                    }
+                    ParseXmlBoolean(node, "use_runtime_limit", ref m_use_runtime_limit);
+                    ParseXmlInteger(node, "sa_energy", ref m_sa_energy);
+                    ParseXmlDouble(node, "sa_decay", ref m_sa_decay);
+                    ParseXmlInteger(node, "sa_drift", ref m_sa_drift);
                     m_coupling.Clear();
                     int coupling_count = 0;
                     

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Text;
 
-namespace Galapagos
+namespace Galapagos.Solvers
 {
     /// <summary>
     /// General species class.

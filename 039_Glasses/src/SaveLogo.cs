@@ -630,7 +630,7 @@ namespace Glasses
             // double-click handler. A button with no subscriber falls through to the base
             // response, so dragging and selecting still work over it. The checks run in order, so
             // where rectangles overlap the lower-numbered button wins.
-            if (e.Button == MouseButtons.Left && MouseDownEvent2 != null && ButtonBounds2.Contains(e.CanvasLocation))
+            if (e.Button == MouseButtons.Left && MouseDownEvent2 != null && ((RectangleF)ButtonBounds2).Contains(e.CanvasLocation))
             {
                 // Raising the event does not change the pressed flags. Subscribers must set
                 // BtnPressedN and request a redraw if the colour should change.
@@ -638,19 +638,19 @@ namespace Glasses
     
                 return GH_ObjectResponse.Handled;
             }
-            else if (e.Button == MouseButtons.Left && MouseDownEvent3 != null && ButtonBounds3.Contains(e.CanvasLocation))
+            else if (e.Button == MouseButtons.Left && MouseDownEvent3 != null && ((RectangleF)ButtonBounds3).Contains(e.CanvasLocation))
             {
                 MouseDownEvent3(this);
 
                 return GH_ObjectResponse.Handled;
             }
-            else if (e.Button == MouseButtons.Left && MouseDownEvent4 != null && ButtonBounds4.Contains(e.CanvasLocation))
+            else if (e.Button == MouseButtons.Left && MouseDownEvent4 != null && ((RectangleF)ButtonBounds4).Contains(e.CanvasLocation))
             {
                 MouseDownEvent4(this);
 
                 return GH_ObjectResponse.Handled;
             }
-            else if (e.Button == MouseButtons.Left && MouseDownEvent5 != null && ButtonBounds5.Contains(e.CanvasLocation))
+            else if (e.Button == MouseButtons.Left && MouseDownEvent5 != null && ((RectangleF)ButtonBounds5).Contains(e.CanvasLocation))
             {
                 MouseDownEvent5(this);
 
@@ -667,7 +667,7 @@ namespace Glasses
 
             // Button 1 reacts only to a left double click, and only when something subscribed to
             // mouseDownEvent1. Otherwise the base double-click behaviour runs.
-            if (e.Button == MouseButtons.Left && MouseDownEvent1 != null && ButtonBounds1.Contains(e.CanvasLocation))
+            if (e.Button == MouseButtons.Left && MouseDownEvent1 != null && ((RectangleF)ButtonBounds1).Contains(e.CanvasLocation))
             {
                 MouseDownEvent1(this);
 

@@ -64,6 +64,16 @@ internal static class UnsafeNativeMethods
   }
   #endregion
 
+  #region protocol handler
+  /// <summary>Opens (verb "open") or imports (any other verb) a file downloaded for a protocol link, as the typed command would.</summary>
+  internal static void RHC_RhOpenFileFromProtocolHandler(string verb, string filename)
+  {
+    if (string.IsNullOrEmpty(filename)) return;
+    var command = string.Equals(verb, "open", StringComparison.OrdinalIgnoreCase) ? "_-Open" : "_-Import";
+    Rhino.RhinoApp.RunScript(command + " \"" + filename + "\"", false);
+  }
+  #endregion
+
   #region analysis modes (settings kept for the session; objects picked on the command line)
   static readonly Dictionary<string, bool> s_analysis_suppressed = new Dictionary<string, bool>();
   internal static bool CRhinoVisualAnalysisMode_GetCurvatureDisplaySuppressed(uint docSerialNumber) { bool v; return s_analysis_suppressed.TryGetValue("Curvature" + docSerialNumber, out v) && v; }
@@ -86,6 +96,18 @@ internal static class UnsafeNativeMethods
   internal static void CRhinoVisualAnalysisMode_SetThicknessDisplaySuppressed(uint docSerialNumber, bool suppressed) { s_analysis_suppressed["Thickness" + docSerialNumber] = suppressed; }
   internal static bool CRhinoVisualAnalysisMode_GetZebraDisplaySuppressed(uint docSerialNumber) { bool v; return s_analysis_suppressed.TryGetValue("Zebra" + docSerialNumber, out v) && v; }
   internal static void CRhinoVisualAnalysisMode_SetZebraDisplaySuppressed(uint docSerialNumber, bool suppressed) { s_analysis_suppressed["Zebra" + docSerialNumber] = suppressed; }
+  /// <summary>The zebra (isophote) display settings last set; the stand-in display draws nothing with them.</summary>
+  internal static Rhino.Display.IsoDrawEffect Zebra2Settings { get; private set; } = new Rhino.Display.IsoDrawEffect();
+  internal static void RHC_UpdateZebra2Settings(int drawMode, int frequency, double gapSize, double falloff, double rotationRadians, int[] bandColors, int gapColor, int usedBandColorCount, bool discardGap, Rhino.Geometry.Point3d point, Rhino.Geometry.Vector3d direction)
+  {
+    var e = new Rhino.Display.IsoDrawEffect
+    {
+      DrawMode = (Rhino.Display.IsoDrawMode)drawMode, Frequency = frequency, GapSize = gapSize, Falloff = falloff, RotationRadians = rotationRadians,
+      GapColor = System.Drawing.Color.FromArgb(gapColor), UsedBandColorCount = usedBandColorCount, DiscardGap = discardGap, Point = point, Direction = direction
+    };
+    for (int i = 0; bandColors != null && i < bandColors.Length && i < Rhino.Display.IsoDrawEffect.MaxBandColorCount; i++) e.SetBandColor(i, System.Drawing.Color.FromArgb(bandColors[i]));
+    Zebra2Settings = e;
+  }
   static int s_edge_continuity_Density = 1;
   internal static int CRhEdgeContinuity_Density() { return s_edge_continuity_Density; }
   internal static void CRhEdgeContinuity_SetDensity(int value) { s_edge_continuity_Density = value; }

@@ -1,5 +1,8 @@
 using System;
 using Galapagos;
+using Galapagos.Solvers;
+using Galapagos.GUI;
+using System.Collections.Generic;
 using Xunit;
 
 namespace Tests
@@ -43,6 +46,83 @@ namespace Tests
       Assert.Single(copy.Coalescence);
       Assert.Equal(GP_CoalescenceAlgorithm.interpolate, copy.Coalescence[0].Algorithm);
       Assert.Equal(30, copy.Coalescence[0].Frequency);
+    }
+    [Fact]
+    public void AnnealingTracksCoolAndFindTheGoal()
+    {
+      // Fitness: the closer the genes are to 700 and 300, the fitter; the goal is 0.
+      var settings = GP_SolverSettings.Default;
+      settings.Target = 0;
+      settings.SA_EnergyDecay = 0.98;
+      GP_FitnessDelegate fitness = g => g.Fitness = -Math.Abs(g[0].Value - 700) - Math.Abs(g[1].Value - 300);
+      var solver = new Galapagos.Solvers.Annealing.GP_Solver(settings, fitness, null);
+      var temperatures = new List<double>();
+      solver.GenomeSolved += (s, e) => { Assert.Same(solver, e.Solver); temperatures.Add(solver.CurrentTemperature); };
+      var start = new GP_Genome(new GP_Gene(0, 0, 1000), new GP_Gene(1000, 0, 1000));
+      GP_SolverInstruction result = GP_SolverInstruction.terminate;
+      for (int track = 0; track < 20 && result != GP_SolverInstruction.complete; track++)
+        result = solver.RunTrack(track == 0 ? start : Galapagos.Solvers.Annealing.GP_Solver.RandomGenome(start));
+      Assert.True(solver.FittestGenome.Fitness > -40, "fitness " + solver.FittestGenome.Fitness);
+      Assert.True(temperatures[2] < temperatures[0]);
+    }
+
+    [Fact]
+    public void NumericTargetCompletesOnItsValueNotTheThreshold()
+    {
+      var settings = GP_SolverSettings.Default;
+      settings.Target = 5;
+      settings.Threshold = 2;
+      var solver = new Galapagos.Solvers.Annealing.GP_Solver(settings, g => g.Fitness = g[0].Value, null);
+      Assert.Equal(GP_SolverInstruction.complete, solver.RunTrack(new GP_Genome(new GP_Gene(5, 0, 10))));
+      Assert.NotEqual(GP_SolverInstruction.complete, solver.RunTrack(new GP_Genome(new GP_Gene(2, 2, 2))));
+    }
+
+    [Fact]
+    public void EvolutionFoundersAreBoostedThenTrimmed()
+    {
+      var settings = GP_SolverSettings.Default;
+      settings.GA_InitialSize = 10;
+      settings.GA_InitialBoost = 3;
+      int solved = 0;
+      var solver = new Galapagos.Solvers.Evolution.GP_Solver(settings, g => g.Fitness = g[0].Value, null);
+      solver.GenomeSolved += (s, e) => solved++;
+      solver.CreateFounders(new GP_Genome(new GP_Gene(0, 0, 100)), 1.0);
+      Assert.Equal(30, solved);
+      Assert.Equal(10, solver.Species.Populations.MostRecent.Count);
+      Assert.Single(solver.Statistics);
+      solver.Evolve();
+      Assert.Equal(2, solver.Statistics.Count);
+    }
+
+    [Fact]
+    public void SettingsRoundTripTheSolverAndRunLimits()
+    {
+      var settings = GP_SolverSettings.Default;
+      settings.Solver = GP_SolverType.Annealing;
+      settings.RuntimeLimit = TimeSpan.FromMinutes(90);
+      settings.UseRuntimeLimit = true;
+      settings.SA_EnergyDecay = 0.9;
+      var copy = new GP_SolverSettings();
+      Assert.True(copy.Deserialize(settings.Serialize()));
+      Assert.Equal(GP_SolverType.Annealing, copy.Solver);
+      Assert.Equal(TimeSpan.FromMinutes(90), copy.RuntimeLimit);
+      Assert.True(copy.UseRuntimeLimit);
+      Assert.Equal(0.9, copy.SA_EnergyDecay);
+    }
+
+    [Fact]
+    public void GenomeListKeepsOnlyTheFittest()
+    {
+      var list = new GP_GenomeList { MaxCount = 2 };
+      var settings = GP_SolverSettings.Default;
+      var solver = new Galapagos.Solvers.Annealing.GP_Solver(settings, g => g.Fitness = g[0].Value, null);
+      var genomes = new List<GP_Genome>();
+      solver.GenomeSolved += (s, e) => genomes.Add(e.Genome);
+      solver.RunTrack(new GP_Genome(new GP_Gene(0, 0, 1000)));
+      list.AddGenome(genomes);
+      Assert.Equal(2, list.Genomes.Count);
+      genomes.Sort();
+      Assert.Same(genomes[genomes.Count - 1], list.Genomes[0]);
     }
   }
 }

@@ -7,6 +7,7 @@ using Rhino.Commands;
 using Rhino.UI.Controls;
 using Rhino.UI.DialogPanels;
 using Rhino.UI.Forms;
+using Commands.ViewModels;
 
 namespace Commands.UI
 {

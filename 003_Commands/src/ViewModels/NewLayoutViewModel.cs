@@ -203,6 +203,18 @@ namespace Commands.ViewModels
     }
 
     private string[] m_page_size_names;
+    /// <summary>True when the PDF printer, the last entry of Printers, is selected.</summary>
+    public bool IsRhinoPdf => SelectedPrinterIndex == Printers.Count - 1;
+
+    /// <summary>
+    /// Lets the host edit its collection of custom PDF sheet sizes, then reads the sizes again.
+    /// </summary>
+    public void OpenManageCustomSheetSizes()
+    {
+      HostUtils.ExecuteNamedCallback("ManageCustomSheetSizes", new NamedParametersEventArgs());
+      CreatePageSizesFromSelectedPrinter();
+    }
+
     public string[] PageSizeNames
     {
       get => m_page_size_names;

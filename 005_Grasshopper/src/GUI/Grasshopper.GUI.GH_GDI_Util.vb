@@ -539,8 +539,8 @@ Namespace Grasshopper.GUI
     ''' angle 0 → (10,5), angle 90 → (5,10).
     ''' </summary>
     Private Shared Function SegmentAnglePoint(rec As RectangleF, angle As Single) As PointF
-      Dim x As Single = Convert.ToSingle(Math.Cos(RhinoMath.ToRadians(angle)))
-      Dim y As Single = Convert.ToSingle(Math.Sin(RhinoMath.ToRadians(angle)))
+      Dim x As Single = Convert.ToSingle(Math.Cos(Rhino.RhinoMath.ToRadians(angle)))
+      Dim y As Single = Convert.ToSingle(Math.Sin(Rhino.RhinoMath.ToRadians(angle)))
 
       x = rec.X + 0.5F * rec.Width + 0.5F * x * rec.Width
       y = rec.Y + 0.5F * rec.Height + 0.5F * y * rec.Height

@@ -111,10 +111,21 @@ Namespace Grasshopper.Kernel
         End Sub
 #End Region 'Solution Management
 #Region "Runtime Message Implementation"
+        Private m_expirationTriggers As HashSet(Of Guid)
+        ''' <summary>
+        ''' Records that an object expired this one while a solution ran. Returns True the first
+        ''' time an object is recorded, until the runtime messages are cleared.
+        ''' </summary>
+        Friend Function AddRuntimeExpirationTrigger(ByVal trigger As IGH_DocumentObject) As Boolean
+            If trigger Is Nothing Then Return False
+            If m_expirationTriggers Is Nothing Then m_expirationTriggers = New HashSet(Of Guid)
+            Return m_expirationTriggers.Add(trigger.InstanceGuid)
+        End Function
         ''' <summary>Clears all references to runtime messages.</summary>
         Public Overridable Sub ClearRuntimeMessages() Implements IGH_ActiveObject.ClearRuntimeMessages
             m_RuntimeWarnings.Clear()
             m_RuntimeErrors.Clear()
+            m_expirationTriggers = Nothing
         End Sub
         ''' <summary>Adds a new runtime message of a specified type.</summary>
         ''' <param name="Type"></param>
@@ -172,7 +183,7 @@ Namespace Grasshopper.Kernel
         End Property
 
         ''' <summary>Gets the current runtime message level of this object.</summary>
-        Public Overridable ReadOnly Property RuntimeMessageLevel() As GH_RuntimeMessageLevel
+        Public Overridable ReadOnly Property RuntimeMessageLevel() As GH_RuntimeMessageLevel Implements IGH_ActiveObject.RuntimeMessageLevel
             Get
                 ' Errors outrank warnings: one error reports Error however many warnings exist,
                 ' and both lists empty reports Blank.
@@ -293,7 +304,7 @@ Namespace Grasshopper.Kernel
             Me.ExpirePreview(False)
 
             ' Viewports are regenerated so the changed preview flag shows at once.
-            Grasshopper.Plugin.Instances.RegenAll()
+            Grasshopper.Instances.RegenAll()
         End Sub
         ''' <summary>Invoke this method to insert the "BakeGeometry" item 
         ''' into the instance creation menu of this "active" object.</summary>
@@ -323,7 +334,7 @@ Namespace Grasshopper.Kernel
 #Region "Preview Item Implementation"
         ''' <summary>Returns true if this object is capable of generating geometry 
         ''' for preview inside the viewport</summary>
-        Public Overridable ReadOnly Property IsPreviewCapable() As Boolean
+        Public Overridable ReadOnly Property IsPreviewCapable() As Boolean Implements IGH_ActiveObject.IsPreviewCapable
             Get
                 ' False by default, so the Preview item appears only for overrides that return
                 ' True.
@@ -331,7 +342,7 @@ Namespace Grasshopper.Kernel
             End Get
         End Property
         ''' <summary>Gets or sets whether or not this object wants to draw geometry</summary>
-        Public Overridable Property PreviewGeometry() As Boolean
+        Public Overridable Property PreviewGeometry() As Boolean Implements IGH_ActiveObject.PreviewGeometry
             Get
                 Return Me.m_Preview
             End Get

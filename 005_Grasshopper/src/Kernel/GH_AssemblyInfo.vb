@@ -68,8 +68,8 @@ Namespace Grasshopper.Kernel
     Public Overridable ReadOnly Property Id As Guid
       Get
         Dim attribute As GuidAttribute = Assembly.GetCustomAttribute(Of GuidAttribute)()
-        Dim id As Guid
-        If attribute IsNot Nothing AndAlso Guid.TryParse(attribute.Value, id) Then Return id
+        Dim parsed As Guid
+        If attribute IsNot Nothing AndAlso Guid.TryParse(attribute.Value, parsed) Then Return parsed
         Using md5 As Security.Cryptography.MD5 = Security.Cryptography.MD5.Create()
           Return New Guid(md5.ComputeHash(Text.Encoding.UTF8.GetBytes(Assembly.GetName().Name)))
         End Using

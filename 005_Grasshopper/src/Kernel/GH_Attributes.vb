@@ -135,6 +135,11 @@ Namespace Grasshopper.Kernel
     ''' <summary>
     ''' This type of instance has no Balloon Text.
     ''' </summary>
+    Public Overridable ReadOnly Property AllowMessageBalloon As Boolean Implements IGH_Attributes.AllowMessageBalloon
+      Get
+        Return True
+      End Get
+    End Property
     Public Overridable ReadOnly Property BalloonBox() As Rectangle Implements IGH_Attributes.BalloonBox
       Get
         Return Rectangle.Empty

@@ -162,7 +162,7 @@ Namespace Grasshopper.Kernel
         ''' Nothing and empty strings count the same, so a fresh instance and a cleared one are both
         ''' empty.
         ''' </summary>
-        Public ReadOnly Property IsEmpty As Boolean
+        Public ReadOnly Property IsEmpty As Boolean Implements IGH_Author.IsEmpty
             Get
                 If String.IsNullOrEmpty(Me.Name) AndAlso
                    String.IsNullOrEmpty(Me.EMail) AndAlso

@@ -555,6 +555,9 @@ Namespace Grasshopper.Kernel
                     Exit Sub
             End Select
             Phase = GH_SolutionPhase.Computing
+            Dim previousSolver As GH_Component = SolvingComponent.Current
+            SolvingComponent.Current = Me
+            Try
             BeforeSolveInstance()
 
             Dim iterator As New GH_StructureIterator(Me)
@@ -601,7 +604,28 @@ Namespace Grasshopper.Kernel
             Solution_Compute_MixedAccess(iterator)
             AfterSolveInstance()
             Phase = GH_SolutionPhase.Computed
+            Finally
+                SolvingComponent.Current = previousSolver
+            End Try
         End Sub
+
+        ''' <summary>
+        ''' Knows the component whose SolveInstance runs on this thread, so objects expired while
+        ''' it runs can name it.
+        ''' </summary>
+        Friend NotInheritable Class SolvingComponent
+            <ThreadStatic> Private Shared m_current As GH_Component
+            Private Sub New()
+            End Sub
+            Public Shared Property Current As GH_Component
+                Get
+                    Return m_current
+                End Get
+                Set(value As GH_Component)
+                    m_current = value
+                End Set
+            End Property
+        End Class
 #Region "New Version"
         Private Sub Solution_Compute_TreeOnlyAccess(ByVal nIterator As GH_StructureIterator)
             nIterator.ResetAssignments()
@@ -1166,6 +1190,115 @@ Namespace Grasshopper.Kernel
                 RegisterParam(iParam, name, nickname, description, access)
                 Return ParamCount - 1
             End Function
+            Public Sub HideParameter(ByVal index As Integer)
+                Dim preview As IGH_PreviewObject = TryCast(Param(index), IGH_PreviewObject)
+                If preview IsNot Nothing Then preview.Hidden = True
+            End Sub
+            Public Function AddPointParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Point()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddPointParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess, ByVal [default] As Rhino.Geometry.Point3d) As Integer
+                Dim iParam As New Param_Point()
+                RegisterParam(iParam, name, nickname, description, access)
+                iParam.AddPersistentData([default])
+                Return ParamCount - 1
+            End Function
+            Public Function AddVectorParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Vector()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddVectorParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess, ByVal [default] As Rhino.Geometry.Vector3d) As Integer
+                Dim iParam As New Param_Vector()
+                RegisterParam(iParam, name, nickname, description, access)
+                iParam.AddPersistentData([default])
+                Return ParamCount - 1
+            End Function
+            Public Function AddPlaneParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Plane()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddPlaneParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess, ByVal [default] As Rhino.Geometry.Plane) As Integer
+                Dim iParam As New Param_Plane()
+                RegisterParam(iParam, name, nickname, description, access)
+                iParam.AddPersistentData([default])
+                Return ParamCount - 1
+            End Function
+            Public Function AddCurveParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Curve()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddLineParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Line()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddCircleParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Circle()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddMeshParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Mesh()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddSurfaceParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Surface()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddBrepParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Brep()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddBoxParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Box()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddRectangleParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Rectangle()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddIntervalParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Interval()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddIntervalParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess, ByVal [default] As Rhino.Geometry.Interval) As Integer
+                Dim iParam As New Param_Interval()
+                RegisterParam(iParam, name, nickname, description, access)
+                iParam.AddPersistentData([default])
+                Return ParamCount - 1
+            End Function
+            Public Function AddGeometryParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Geometry()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddColourParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Colour()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddColourParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess, ByVal [default] As Color) As Integer
+                Dim iParam As New Param_Colour()
+                RegisterParam(iParam, name, nickname, description, access)
+                iParam.AddPersistentData([default])
+                Return ParamCount - 1
+            End Function
+            Public Function AddFieldParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Field()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
         End Class
         ''' <summary>
         ''' Output params get no access mode or default data here; access stays at each param type's
@@ -1369,6 +1502,100 @@ Namespace Grasshopper.Kernel
                 iParam.Access = access
                 Return ParamCount - 1
             End Function
+            Public Sub HideParameter(ByVal index As Integer)
+                Dim preview As IGH_PreviewObject = TryCast(Param(index), IGH_PreviewObject)
+                If preview IsNot Nothing Then preview.Hidden = True
+            End Sub
+            Public Function AddPointParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Point()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddVectorParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Vector()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddPlaneParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Plane()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddCurveParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Curve()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddLineParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Line()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddCircleParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Circle()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddMeshParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Mesh()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddSurfaceParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Surface()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddBrepParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Brep()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddBoxParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Box()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddRectangleParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Rectangle()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddIntervalParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Interval()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddGeometryParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Geometry()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddColourParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Colour()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddFieldParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Field()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
         End Class
 
         ''' <summary>
@@ -1380,6 +1607,15 @@ Namespace Grasshopper.Kernel
 
 #Region "Member objects & variables"
             Protected m_Parent As GH_Component
+
+            ''' <summary>
+            ''' Gets the document of the component being solved.
+            ''' </summary>
+            Public ReadOnly Property Document As GH_Document
+                Get
+                    Return m_Parent.OnPingDocument()
+                End Get
+            End Property
             Protected m_Iteration_Count As Integer = 0
 
             Private m_stream As New GH_StreamTarget()
@@ -1455,7 +1691,7 @@ Namespace Grasshopper.Kernel
                 Dim iData As IGH_Goo = [in]
                 If iData.CastTo([out]) Then Return True
 
-                If GH_TypeLib.t_ieh_goo.IsAssignableFrom(GetType(T)) Then
+                If GH_TypeLib.t_gh_goo.IsAssignableFrom(GetType(T)) Then
                     ' A new T is made only when [out] is Nothing, which needs a public
                     ' parameterless constructor on T. Otherwise the existing [out] is filled in
                     ' place.
@@ -1876,7 +2112,7 @@ Namespace Grasshopper.Kernel
                 ' If the output hasn't been extruded yet.
                 If Not m_stream.extruded(Param_Index) Then
                     ' Extrude the output and set the flag accordingly
-                    m_Parent.Params.Output(Param_Index).VolatileData.ExtrudePath(targetPath, True)
+                    m_Parent.Params.Output(Param_Index).VolatileData.Graft(targetPath, True)
                     m_stream.extruded(Param_Index) = True
                 End If
                 targetPath = targetPath.AppendElement(targetindex)
@@ -1895,6 +2131,17 @@ Namespace Grasshopper.Kernel
                 ' Merging ignores the current path and item index; the whole tree goes into the
                 ' output as it is.
                 Return data_tree.MergeWithParameter(pRef)
+            End Function
+            ''' <summary>
+            ''' A structure (GH_Structure) goes into the output as it is, paths and all.
+            ''' </summary>
+            Public Function SetDataTree(ByVal Param_Index As Integer, ByVal tree As Grasshopper.Kernel.Data.IGH_Structure) As Boolean Implements IGH_DataAccess.SetDataTree
+                If Param_Index < 0 OrElse Param_Index >= m_Parent.Params.Output.Count Then
+                    ASSERT(New Guid("{3C0F4A53-6A0B-4C1E-9E0D-6F1F0B6F2B71}"), String.Format("Output parameter Index [{0}] too high or too low for Component {1}.", Param_Index, m_Parent.Name))
+                    Return False
+                End If
+                m_param_set(Param_Index) = True
+                Return m_Parent.Params.Output(Param_Index).AddVolatileDataTree(tree)
             End Function
 
 #End Region

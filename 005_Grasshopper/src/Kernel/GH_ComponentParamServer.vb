@@ -727,7 +727,7 @@ Namespace Grasshopper.Kernel
         Try
           ' Expression is read by name on any parameter type. Parameters without it, or whose
           ' getter fails, add nothing to the hash.
-          Dim ex As Object = Utility.InvokeGetterSafe(param, "Expression")
+          Dim ex As Object = Grasshopper.Utility.InvokeGetterSafe(param, "Expression")
           If (ex IsNot Nothing) Then
             Dim s As String = TryCast(ex, String)
             If (s IsNot Nothing) Then writer.Write(s)
@@ -746,7 +746,7 @@ Namespace Grasshopper.Kernel
       If ((fields And GH_ParamHashFields.PersistentData) = GH_ParamHashFields.PersistentData) Then
 
         Try
-          Dim pdata As Object = Utility.InvokeGetterSafe(param, "PersistentData")
+          Dim pdata As Object = Grasshopper.Utility.InvokeGetterSafe(param, "PersistentData")
           If (pdata IsNot Nothing) Then
             Dim iter = TryCast(pdata, IEnumerable)
             If (iter IsNot Nothing) Then

@@ -25,6 +25,28 @@ Namespace Grasshopper.Kernel
 ''' </summary>
 Public NotInheritable Class GH_ComponentServer
 
+
+#Region "library ids"
+  ''' <summary>
+  ''' The id of the library an assembly is: its Guid attribute, else one derived from its location.
+  ''' </summary>
+  Public Shared Function Assembly2Guid(ByVal assembly As Assembly) As Guid
+    Dim attribute As Runtime.InteropServices.GuidAttribute = assembly.GetCustomAttribute(Of Runtime.InteropServices.GuidAttribute)()
+    Dim parsed As Guid
+    If attribute IsNot Nothing AndAlso Guid.TryParse(attribute.Value, parsed) Then Return parsed
+    Return String2Guid(assembly.Location)
+  End Function
+  ''' <summary>
+  ''' An id derived from a text, the same for the same text (case ignored).
+  ''' </summary>
+  Public Shared Function String2Guid(ByVal text As String) As Guid
+    If String.IsNullOrEmpty(text) Then Return Guid.Empty
+    Using md5 As Security.Cryptography.MD5 = Security.Cryptography.MD5.Create()
+      Return New Guid(md5.ComputeHash(Text.Encoding.UTF8.GetBytes(text.ToUpperInvariant())))
+    End Using
+  End Function
+#End Region
+
 #Region "instance fields"
   Private ReadOnly _graphs As New SortedList(Of Guid, GH_GraphProxy)()
   Private ReadOnly _proxies As New SortedList(Of Guid, IGH_ObjectProxy)()
@@ -695,7 +717,7 @@ Public NotInheritable Class GH_ComponentServer
               ' This assembly is kept only from a user folder; copies elsewhere are dropped. Of
               ' several user copies the last one scanned wins, and it is appended after all folder
               ' files.
-              If (folder.Type = GH_AssemblyFolderType.User) Then PathGhPython = file
+              If (folder.Type = GH_AssemblyFolderType.UserFolder) Then PathGhPython = file
               Continue For
             End If
           Catch ex As Exception
@@ -1009,7 +1031,7 @@ Public NotInheritable Class GH_ComponentServer
         RhinoApp.Wait()
 
         'Load Kernel assembly to start with.
-        Dim ass As Assembly = Assembly.GetAssembly(GetType(Utility))
+        Dim ass As Assembly = Assembly.GetAssembly(GetType(Grasshopper.Utility))
         ' Core components are registered first, so an add-on object with the same Guid goes
         ' through the conflict prompt.
         ParseGHA(ass, ass.Location, GH_LoadingMechanism.Direct)
@@ -1270,7 +1292,7 @@ Public NotInheritable Class GH_ComponentServer
         ' An incompatibility found here is only recorded as a loading error; loading continues.
         If CentralSettings.CheckPluginCompatibility Then
           Dim detail As String = Nothing
-          If Not PlugIn.CheckGrasshopperAssemblyCompatibility(file.FilePath, GetType(Utility).Assembly.Location, detail) Then
+          If Not PlugIn.CheckGrasshopperAssemblyCompatibility(file.FilePath, GetType(Grasshopper.Utility).Assembly.Location, detail) Then
             Dim ex As New GH_LoadingException($"Library: {System.IO.Path.GetFileName(file.FilePath)}", detail, "Incompatible")
             _errors.Add(ex)
           End If
@@ -2239,7 +2261,7 @@ Public NotInheritable Class GH_ComponentServer
       Select Case conflictSolution
         ' Unset, skip-once and skip-all keep the registered proxy. Other answers fall through and
         ' replace it.
-        Case GH_GuidConflictSolution.Unset, GH_GuidConflictSolution.SkipOnce, GH_GuidConflictSolution.SkipAll
+        Case GH_GuidConflictSolution.Unset, GH_GuidConflictSolution.Skip, GH_GuidConflictSolution.SkipAll
           Return
         Case Else
           'Do nothing.

@@ -317,7 +317,7 @@ Namespace Grasshopper.Kernel
       Next
 
       If naked_edges.Count > 0 Then
-        Dim rc = Curve.JoinCurves(naked_edges, Utility.DocumentTolerance())
+        Dim rc = Curve.JoinCurves(naked_edges, Grasshopper.Utility.DocumentTolerance())
         If rc IsNot Nothing Then
           If rc.Length = 1 Then Return rc(0)
         End If
@@ -343,7 +343,7 @@ Namespace Grasshopper.Kernel
       If iso IsNot Nothing AndAlso iso.IsValid Then edges.Add(iso)
 
       If edges.Count > 0 Then
-        Dim rc = Curve.JoinCurves(edges, Utility.DocumentTolerance())
+        Dim rc = Curve.JoinCurves(edges, Grasshopper.Utility.DocumentTolerance())
         If rc IsNot Nothing Then
           If rc.Length = 1 Then Return rc(0)
         End If

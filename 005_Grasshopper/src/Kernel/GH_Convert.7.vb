@@ -56,9 +56,9 @@ Namespace Grasshopper.Kernel
 
 
     Private Shared Function ExtractDateStrings(text As String) As String()
-      Dim builders As New List(Of Text.StringBuilder)
+      Dim builders As New List(Of System.Text.StringBuilder)
 
-      Dim builder As New Text.StringBuilder
+      Dim builder As New System.Text.StringBuilder
       builders.Add(builder)
 
       For i As Integer = 0 To text.Length - 1
@@ -67,7 +67,7 @@ Namespace Grasshopper.Kernel
         ' "Mon", ",", "12", "Mar". A lone separator survives as its own piece, and ".03" is not
         ' read as a number.
         If " :;(),.".Contains(chr) Then
-          builder = New Text.StringBuilder
+          builder = New System.Text.StringBuilder
           builders.Add(builder)
         End If
 
@@ -75,7 +75,7 @@ Namespace Grasshopper.Kernel
       Next
 
       Dim output As New List(Of String)(builders.Count)
-      For Each sb As Text.StringBuilder In builders
+      For Each sb As System.Text.StringBuilder In builders
         Dim s As String = sb.ToString.Trim
         If Not String.IsNullOrWhiteSpace(s) Then output.Add(s)
       Next
@@ -91,14 +91,14 @@ Namespace Grasshopper.Kernel
       ' Pieces are read left to right, and a later match overwrites an earlier one. "3 Mar 5 Apr"
       ' gives day 5 of April.
       For Each s As String In components
-        If LikeOperator.LikeString(s, "####", CompareMethod.Binary) Then
+        If Microsoft.VisualBasic.CompilerServices.LikeOperator.LikeString(s, "####", CompareMethod.Binary) Then
           Dim t As Integer
           If Integer.TryParse(s, t) = True Then
             year = t
             Continue For
           End If
         End If
-        If LikeOperator.LikeString(s, "'##", CompareMethod.Binary) Then
+        If Microsoft.VisualBasic.CompilerServices.LikeOperator.LikeString(s, "'##", CompareMethod.Binary) Then
           Dim t As Integer
           If Integer.TryParse(s, t) = True Then
             year = 2000 + t
@@ -109,7 +109,7 @@ Namespace Grasshopper.Kernel
         ' This matches any piece that starts with a digit, and only the leading digit run is used,
         ' so "12th" gives day 12. Four-digit pieces were already taken as a year. Values outside 1
         ' to 31 fall through to the month lookup, which cannot match them.
-        If LikeOperator.LikeString(s, "#*", CompareMethod.Binary) Then
+        If Microsoft.VisualBasic.CompilerServices.LikeOperator.LikeString(s, "#*", CompareMethod.Binary) Then
           Dim digits As String = String.Empty
           For Each c As Char In s
             If Char.IsDigit(c) Then

@@ -754,6 +754,17 @@ Namespace Grasshopper.Kernel
       If conversion_level = GH_Conversion.Primary Then Return False
       Return ToGHPoint_Secondary(data, target)
     End Function
+    Public Shared Function ToGHInterval(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Interval) As Boolean
+      If conversion_level <> GH_Conversion.Secondary Then
+        Dim value As Interval
+        If ToInterval(data, value, GH_Conversion.Primary) Then
+          If target Is Nothing Then target = New GH_Interval(value) Else target.Value = value
+          Return True
+        End If
+      End If
+      If conversion_level = GH_Conversion.Primary Then Return False
+      Return ToGHInterval_Secondary(data, target)
+    End Function
     Public Shared Function ToGHVector(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Vector) As Boolean
       If conversion_level <> GH_Conversion.Secondary Then
         Dim value As Vector3d

@@ -81,6 +81,7 @@ Namespace Grasshopper.Kernel
         End If
       Next
 
+#If REMOTE_PANEL Then
       ' This is reached only when no live canvas shows this document.
       Dim remote = RemoteControlPanel
       If remote?.Document Is Me Then
@@ -92,6 +93,7 @@ Namespace Grasshopper.Kernel
         End If
 
       End If
+#End If
 
     end sub
 
@@ -977,7 +979,7 @@ Namespace Grasshopper.Kernel
           ' labelled themselves rank first.
           weightTable(i) += GH_StringMatcher.ComputeWeight(m_objects(i).NickName, key, StringComparison.OrdinalIgnoreCase) * 10
           weightTable(i) += GH_StringMatcher.ComputeWeight(m_objects(i).Name, key, StringComparison.OrdinalIgnoreCase)
-          weightTable(i) += GH_StringMatcher.ComputeWeight(m_objects(i).Description, key, GH_MatchLevel.Word, StringComparison.OrdinalIgnoreCase)
+          weightTable(i) += GH_StringMatcher.ComputeWeight(m_objects(i).Description, key, GH_MatchLevel.WordExact, StringComparison.OrdinalIgnoreCase)
 
           'Special base-class matching
           Dim candidatePanel As GH_Panel = TryCast(m_objects(i), GH_Panel)
@@ -985,8 +987,8 @@ Namespace Grasshopper.Kernel
             If candidatePanel.SourceCount = 0 Then
               'Panel has no sources, so its text is user-defined.
               weightTable(i) += GH_StringMatcher.ComputeWeight(candidatePanel.UserText, key, GH_MatchLevel.Contains, StringComparison.OrdinalIgnoreCase)
-              weightTable(i) += GH_StringMatcher.ComputeWeight(candidatePanel.UserText, key, GH_MatchLevel.Word, StringComparison.OrdinalIgnoreCase)
-              weightTable(i) += GH_StringMatcher.ComputeWeight(candidatePanel.UserText, key, GH_MatchLevel.Equals, StringComparison.OrdinalIgnoreCase)
+              weightTable(i) += GH_StringMatcher.ComputeWeight(candidatePanel.UserText, key, GH_MatchLevel.WordExact, StringComparison.OrdinalIgnoreCase)
+              weightTable(i) += GH_StringMatcher.ComputeWeight(candidatePanel.UserText, key, GH_MatchLevel.Exact, StringComparison.OrdinalIgnoreCase)
             End If
           Else
             Dim candidatePreview As GH_ImageSampler = TryCast(m_objects(i), GH_ImageSampler)

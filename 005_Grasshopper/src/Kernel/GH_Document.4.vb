@@ -251,7 +251,7 @@ Partial Public NotInheritable Class GH_Document
         Dim outputs = CreateAutomaticOutputHooks()
 
         Dim hook_objects = New List(Of IGH_DocumentObject)
-        For Each input In inputs
+        For Each input As GH_ClusterInputHook In inputs
             hook_objects.Add(input)
         Next
         For Each output In outputs

@@ -665,6 +665,27 @@ Namespace Grasshopper.Kernel
         Partial Private Structure GH_HookSortElement
             Implements IComparable(Of GH_HookSortElement)
 
+            Private m_hook As IGH_DocumentObject
+
+            ''' <summary>
+            ''' Sorts a hook by the pivot of its attributes, top to bottom and left to right.
+            ''' </summary>
+            Public Sub New(hook As IGH_DocumentObject, index As Integer)
+                m_hook = hook
+                m_index = index
+                m_point = hook.Attributes.Pivot
+            End Sub
+            Public ReadOnly Property InputHook As GH_ClusterInputHook
+                Get
+                    Return TryCast(m_hook, GH_ClusterInputHook)
+                End Get
+            End Property
+            Public ReadOnly Property OutputHook As GH_ClusterOutputHook
+                Get
+                    Return TryCast(m_hook, GH_ClusterOutputHook)
+                End Get
+            End Property
+
             ''' <summary>
             ''' This is the position of the element in the original sequence, used only to break
             ''' ties between equal points.

@@ -377,10 +377,12 @@ Namespace Grasshopper.Kernel
         Case LayerTableEventType.Deleted, LayerTableEventType.Undeleted
           Return True
 
+#If MODEL_CONTENT Then
         Case LayerTableEventType.Modified
           Dim attributes1 = ModelLayer.Attributes.From(e.OldState, e.Document)
           Dim attributes2 = ModelLayer.Attributes.From(e.NewState, e.Document)
           Return Not EquivalenceComparisons.DefaultEquality.Equals(attributes1, attributes2)
+#End If
       End Select
 
       Return False

@@ -13,6 +13,12 @@ Namespace Grasshopper.Kernel
       Public ReadOnly Property Author As String
       Public ReadOnly Property Version As String
 
+      ''' <summary>
+      ''' A library nothing is known of.
+      ''' </summary>
+      Public Sub New()
+      End Sub
+
       Public Sub New(ByVal name As String, ByVal author As String, ByVal version As String)
         Me.Name = name
         Me.Author = author
@@ -85,6 +91,16 @@ Namespace Grasshopper.Kernel
         Return m_documents
       End Get
     End Property
+
+    ''' <summary>
+    ''' Writes one line per document of the tree: its name and its object count.
+    ''' </summary>
+    Public Sub AppendToDebugLog(ByVal writer As GH_DebugDescriptionWriter)
+      writer.WriteLine("Document tree: {0} document(s)", m_documents.Count)
+      For Each document As GH_Document In m_documents
+        writer.WriteLine("{0} ({1} objects)", document.DisplayName, document.ObjectCount)
+      Next
+    End Sub
   End Class
 
   ''' <summary>

@@ -377,7 +377,7 @@ Namespace Grasshopper.Kernel
             Me.Attributes.GetTopLevel.ExpireLayout()
             Instances.RegenCanvas()
         End Sub
-        Private m_IconDisplayMode As GH_IconDisplayMode = GH_IconDisplayMode.default
+        Private m_IconDisplayMode As GH_IconDisplayMode = GH_IconDisplayMode.application
         Private Sub Menu_IconModeChanged(ByVal sender As Object, ByVal new_mode As GH_IconDisplayMode)
             m_IconDisplayMode = new_mode
             ' The icon mode changes what the object draws, so the layout is rebuilt in the same
@@ -530,8 +530,18 @@ Namespace Grasshopper.Kernel
             End Get
         End Property
 
+        ''' <summary>
+        ''' An icon set for this one instance (user objects carry their own), shown instead of the
+        ''' icon of the type.
+        ''' </summary>
+        Friend m_icon_override As Bitmap
+        Public Sub SetIconOverride(ByVal icon As Bitmap)
+            m_icon_override = icon
+        End Sub
+
         Public Overridable ReadOnly Property Icon_24x24() As Bitmap Implements IGH_DocumentObject.Icon_24x24
             Get
+                If m_icon_override IsNot Nothing Then Return m_icon_override
                 Return Internal_Icon_24x24
             End Get
         End Property
@@ -541,7 +551,7 @@ Namespace Grasshopper.Kernel
                 ' The default mode is resolved on every read from the shared setting, so changing
                 ' DrawObjectIcons switches every object still on default, while the stored field
                 ' stays default.
-                If m_IconDisplayMode = GH_IconDisplayMode.default Then
+                If m_IconDisplayMode = GH_IconDisplayMode.application Then
                     If m_DrawObjectIcons Then
                         Return GH_IconDisplayMode.icon
                     Else
@@ -648,7 +658,7 @@ Namespace Grasshopper.Kernel
             ' The default mode writes no IconDisplay value at all, name writes 1 and icon writes
             ' 2. Read maps these same numbers back, so both places must change together.
             Select Case m_IconDisplayMode
-                Case GH_IconDisplayMode.default
+                Case GH_IconDisplayMode.application
                 Case GH_IconDisplayMode.name
                     writer.SetInt32("IconDisplay", 1)
                 Case GH_IconDisplayMode.icon
@@ -673,7 +683,7 @@ Namespace Grasshopper.Kernel
                 Case 2
                     m_IconDisplayMode = GH_IconDisplayMode.icon
                 Case Else
-                    m_IconDisplayMode = GH_IconDisplayMode.default
+                    m_IconDisplayMode = GH_IconDisplayMode.application
             End Select
 
             Dim attreader As GH_IO.Serialization.GH_IReader = reader.FindChunk("Attributes")

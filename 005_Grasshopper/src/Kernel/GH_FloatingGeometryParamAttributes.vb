@@ -88,6 +88,49 @@ Namespace Grasshopper.Kernel
 
       Protected Friend Show As Boolean
 
+      ''' <summary>
+      ''' The appearance the gumball of the next item gets; each kind of item sets it once.
+      ''' </summary>
+      Protected Shared Settings As Rhino.UI.Gumball.GumballAppearanceSettings
+
+      Private ReadOnly m_value As T
+      Private ReadOnly m_conduit As Rhino.UI.Gumball.GumballDisplayConduit
+
+      ''' <summary>
+      ''' A gumball for one item, shown by a display conduit set up from the gumball.
+      ''' </summary>
+      ''' <summary>
+      ''' A gumball that edits no item of its own.
+      ''' </summary>
+      Protected Sub New()
+        m_conduit = New Rhino.UI.Gumball.GumballDisplayConduit()
+      End Sub
+
+      Public Sub New(value As T, gumball As Rhino.UI.Gumball.GumballObject, appearance As Rhino.UI.Gumball.GumballAppearanceSettings)
+        m_value = value
+        m_conduit = New Rhino.UI.Gumball.GumballDisplayConduit()
+        m_conduit.SetBaseGumball(gumball, appearance)
+        m_conduit.Enabled = True
+      End Sub
+
+      ''' <summary>
+      ''' Gets the item the gumball edits.
+      ''' </summary>
+      Protected ReadOnly Property Value As T
+        Get
+          Return m_value
+        End Get
+      End Property
+
+      ''' <summary>
+      ''' Gets the conduit that shows the gumball.
+      ''' </summary>
+      Protected ReadOnly Property Conduit As Rhino.UI.Gumball.GumballDisplayConduit
+        Get
+          Return m_conduit
+        End Get
+      End Property
+
       Public Overridable Function OnMouseDown(e As MouseCallbackEventArgs) As Boolean
         Return True
       End Function

@@ -1037,7 +1037,7 @@ Namespace Grasshopper.Kernel
         ' reference gives "Point on Curve", and any other index gives "Point on Edge".
         Select Case (data.ReferenceData.m_RefType)
           Case GH_PointRefType.point_object : Return "Referenced Point"
-          Case GH_PointRefType.crv_param, GH_PointRefType.crv_extreme, GH_PointRefType.Curve_Domain
+          Case GH_PointRefType.curve_ratio, GH_PointRefType.curve_dist_start, GH_PointRefType.curve_dist_end
             If (data.ReferenceData.m_RefIndex < 0) Then Return "Point on Curve"
             Return "Point on Edge"
           Case GH_PointRefType.srf_param : Return "Point on Surface"

@@ -117,6 +117,28 @@ Public Class GH_GuidTable
         m_LUT.Clear()
     End Sub
     ''' <summary>
+    ''' Removes all ids and owners.
+    ''' </summary>
+    Public Sub Clear()
+        DestroyCache()
+    End Sub
+    ''' <summary>
+    ''' Gets the number of ids in the table.
+    ''' </summary>
+    Public ReadOnly Property Count As Integer
+        Get
+            Return m_LUT.Count
+        End Get
+    End Property
+    ''' <summary>
+    ''' Gets every owner registered under any id.
+    ''' </summary>
+    Public ReadOnly Property AllObjects As List(Of IGH_ActiveObject)
+        Get
+            Return FlattenObjectCache()
+        End Get
+    End Property
+    ''' <summary>
     ''' Returns a new list in Guid key order, then registration order within each ID; an owner under
     ''' several IDs, or registered twice, appears once per registration.
     ''' </summary>

@@ -34,6 +34,13 @@ Namespace Grasshopper.Kernel
             MyBase.New(nTag)
             If IsListParameter Then Me.Access = GH_ParamAccess.list
         End Sub
+        ''' <summary>
+        ''' Creates a parameter from its descriptive strings and its access.
+        ''' </summary>
+        Protected Sub New(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal category As String, ByVal subcategory As String, ByVal access As GH_ParamAccess)
+            MyBase.New(New GH_InstanceDescription(name, nickname, description, category, subcategory))
+            Me.Access = access
+        End Sub
 
         Public Sub OnParamEvent() Implements IGH_Param.OnParamEvent
             RaiseEvent ParamEvent(Me, New GH_ParamEventArgs)
@@ -155,7 +162,7 @@ Namespace Grasshopper.Kernel
         ''' the others are still relinked. Each replacement takes the proxy's index, so source order
         ''' is kept.
         ''' </summary>
-        Public Function RelinkProxySources(ByVal iDef As GH_Document) As Boolean Implements IGH_Param.RelinkProxySources
+        Public Overridable Function RelinkProxySources(ByVal iDef As GH_Document) As Boolean Implements IGH_Param.RelinkProxySources
             Dim result As Boolean = True
             Dim changed As Boolean = False
             For index As Integer = 0 To Me.SourceCount - 1
@@ -378,6 +385,78 @@ Namespace Grasshopper.Kernel
             FlattenData = Not FlattenData
             ExpireSolution(True)
         End Sub
+        ''' <summary>
+        ''' Appends a submenu that sets how incoming wires are drawn.
+        ''' </summary>
+        Protected Sub Menu_AppendWireDisplay(ByVal menu As System.Windows.Forms.ToolStripDropDown)
+            Dim parent As ToolStripMenuItem = Menu_AppendItem(menu, "Wire Display", Nothing, SourceCount > 0)
+            Menu_AppendItem(parent.DropDown, "Default", Sub(s, e) SetWireDisplay(GH_ParamWireDisplay.default), True, m_wireDisplay = GH_ParamWireDisplay.default)
+            Menu_AppendItem(parent.DropDown, "Faint", Sub(s, e) SetWireDisplay(GH_ParamWireDisplay.faint), True, m_wireDisplay = GH_ParamWireDisplay.faint)
+            Menu_AppendItem(parent.DropDown, "Hidden", Sub(s, e) SetWireDisplay(GH_ParamWireDisplay.hidden), True, m_wireDisplay = GH_ParamWireDisplay.hidden)
+        End Sub
+        Private Sub SetWireDisplay(ByVal display As GH_ParamWireDisplay)
+            RecordUndoEvent("Wire Display")
+            WireDisplay = display
+            Instances.RedrawCanvas()
+        End Sub
+        ''' <summary>
+        ''' Appends the items that connect new sources.
+        ''' </summary>
+        Protected Sub Menu_AppendConnectWires(ByVal menu As System.Windows.Forms.ToolStripDropDown)
+            Menu_AppendConnectSources(menu)
+        End Sub
+        ''' <summary>
+        ''' Appends the items that remove all sources or one of them.
+        ''' </summary>
+        Protected Sub Menu_AppendDisconnectWires(ByVal menu As System.Windows.Forms.ToolStripDropDown)
+            Menu_AppendDisconnectAll(menu)
+            Menu_AppendDisconnectIndividual(menu)
+        End Sub
+        Protected Sub Menu_AppendReverseParameter(ByVal menu As System.Windows.Forms.ToolStripDropDown)
+            Menu_AppendItem(menu, "Reverse", Sub(s, e)
+                                                 RecordUndoEvent("Reverse")
+                                                 Reverse = Not Reverse
+                                                 ExpireSolution(True)
+                                             End Sub, True, Reverse)
+        End Sub
+        Protected Sub Menu_AppendGraftParameter(ByVal menu As System.Windows.Forms.ToolStripDropDown)
+            Menu_AppendItem(menu, "Graft", Sub(s, e)
+                                               RecordUndoEvent("Graft")
+                                               DataMapping = If(DataMapping = GH_DataMapping.Graft, GH_DataMapping.None, GH_DataMapping.Graft)
+                                               ExpireSolution(True)
+                                           End Sub, True, DataMapping = GH_DataMapping.Graft)
+        End Sub
+        Protected Sub Menu_AppendSimplifyParameter(ByVal menu As System.Windows.Forms.ToolStripDropDown)
+            Menu_AppendItem(menu, "Simplify", Sub(s, e)
+                                                  RecordUndoEvent("Simplify")
+                                                  Simplify = Not Simplify
+                                                  ExpireSolution(True)
+                                              End Sub, True, Simplify)
+        End Sub
+
+        ''' <summary>
+        ''' Expires the component that owns this parameter (nothing for floating parameters).
+        ''' </summary>
+        Protected Sub ExpireOwner()
+            If Attributes Is Nothing Then Return
+            Dim owner As IGH_ActiveObject = TryCast(Attributes.GetTopLevel.DocObject, IGH_ActiveObject)
+            If owner IsNot Nothing AndAlso owner IsNot Me Then owner.ExpireSolution(False)
+        End Sub
+
+        ''' <summary>
+        ''' Puts a new parameter in the document, left of this one, and makes it the last source.
+        ''' Returns False when this parameter is in no document.
+        ''' </summary>
+        Protected Function ConnectNewObject(ByVal source As IGH_Param) As Boolean
+            Dim doc As GH_Document = OnPingDocument()
+            If doc Is Nothing OrElse source Is Nothing OrElse Attributes Is Nothing Then Return False
+            source.CreateAttributes()
+            source.Attributes.Pivot = New PointF(Attributes.Bounds.Left - 120, Attributes.Pivot.Y)
+            source.Attributes.ExpireLayout()
+            doc.AddObject(source, False)
+            AddSource(source)
+            Return True
+        End Function
 #End Region
 #Region "Public Data-Functionality"
 #Region "Geometric Baking"
@@ -634,6 +713,22 @@ Namespace Grasshopper.Kernel
         ''' </summary>
         Public Sub UpdateAttributes(ByVal attributes As IGH_Attributes) Implements IGH_Param.UpdateAttributes
             Me.Attributes = attributes
+        End Sub
+
+        ''' <summary>
+        ''' Loads the referenced data (geometry from the host document) of all volatile items.
+        ''' </summary>
+        Protected Sub LoadVolatileReferencedData()
+            For Each item As IGH_Goo In m_data.AllData(True)
+                item.LoadReferencedData()
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Appends the menu of this parameter to the menu of its component.
+        ''' </summary>
+        Public Overridable Sub AppendToInstanceMenu(ByVal menu As System.Windows.Forms.ToolStripDropDown) Implements IGH_Param.AppendToInstanceMenu
+            AppendMenuItems(menu)
         End Sub
 
         ''' <summary>

@@ -228,6 +228,13 @@ Namespace Grasshopper.Kernel
     End Property
 
     ''' <summary>
+    ''' Removes all persistent data.
+    ''' </summary>
+    Public Sub ClearPersistentData()
+      m_dataPersistent.Clear()
+    End Sub
+
+    ''' <summary>
     ''' Gets the number of items contained in the persistent data.
     ''' </summary>
     Public ReadOnly Property PersistentDataCount As Integer

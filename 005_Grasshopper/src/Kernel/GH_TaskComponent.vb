@@ -43,6 +43,7 @@ Namespace Grasshopper.Kernel
     ''' Initializes a new instance of the GH_TaskCapableComponent class.
     ''' </summary>
     Protected Friend Sub New()
+      MyBase.New(String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
       UseTasks = True
       SerializeUseTasks = False
     End Sub
@@ -125,7 +126,7 @@ Namespace Grasshopper.Kernel
     ''' <summary>
     ''' Multi-threading can be enabled or disabled on a component per-component basis.
     ''' </summary>
-    Public Property UseTasks As Boolean
+    Public Property UseTasks As Boolean Implements IGH_TaskCapableComponent.UseTasks
     ''' <summary>
     ''' This stays False until a file supplied the flag or the user toggled it. Only then does Write
     ''' store UseTasks.

@@ -32,6 +32,7 @@ Namespace Grasshopper.Kernel
     Function SetDataList(ByVal paramIndex As Integer, ByVal data As IEnumerable) As Boolean
     Function SetDataList(ByVal paramIndex As Integer, ByVal data As IEnumerable, ByVal childIndexOverride As Integer) As Boolean
     Function SetDataTree(ByVal paramIndex As Integer, ByVal tree As IGH_DataTree) As Boolean
+    Function SetDataTree(ByVal paramIndex As Integer, ByVal tree As IGH_Structure) As Boolean
     Function BlitData(Of Q As IGH_Goo)(ByVal paramIndex As Integer, ByVal source As GH_Structure(Of Q), ByVal overwrite As Boolean) As Boolean
   End Interface
 End Namespace

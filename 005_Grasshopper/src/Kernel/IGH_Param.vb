@@ -92,6 +92,7 @@ Namespace Grasshopper.Kernel
     Sub ReplaceSource(ByVal oldSourceId As Guid, ByVal newSource As IGH_Param)
     Function AddVolatileDataTree(ByVal tree As Kernel.Data.IGH_Structure) As Boolean
     Sub UpdateAttributes(ByVal attributes As IGH_Attributes)
+    Sub AppendToInstanceMenu(ByVal menu As System.Windows.Forms.ToolStripDropDown)
 
   End Interface
 

@@ -152,9 +152,9 @@ namespace DimensionComponents
                 }
                 else if (DimensionUtility.TotalWidth(0, size, 2, size) < 1.05 * arc.Length)
                 {
-                    var t = arc.MidPoint - guide.Center;
-                    t.Unitize();
-                    var line = new Line(arc.MidPoint + size * t, t);
+                    var tm = arc.MidPoint - guide.Center;
+                    tm.Unitize();
+                    var line = new Line(arc.MidPoint + size * tm, tm);
                     this.AddText(new RotatingText3D(line, text, size));
                     this.AddArc(arc);
                     this.AddPart(new RotatingArrow(new Line(arc.StartPoint, arc.TangentAt(arc.StartAngle)), size, false));

@@ -25,10 +25,10 @@ namespace Hilbert
                       };
 
         readonly int[][] tilt = {
-                          new int[] {9, 9, 9, 9},
-                          new int[] {9, 9, 9, 9},
-                          new int[] {9, 9, 9, 9},
-                          new int[] {9, 9, 9, 9}
+                          new int[] {3, 0, 0, 1},
+                          new int[] {2, 1, 1, 0},
+                          new int[] {1, 2, 2, 3},
+                          new int[] {0, 3, 3, 2}
                       };
 
         public List<Point3d> Hilbert(Interval x, Interval y, SubdivisionDelegate subdivide)
@@ -56,7 +56,22 @@ namespace Hilbert
 
         private void Hilbert(Interval x, Interval y, SubdivisionDelegate subdivide, int tilt, List<Point3d> points)
         {
-            subdivide(x, y);
+            // A cell the delegate does not subdivide adds its centre.
+            if (!subdivide(x, y))
+            {
+                points.Add(new Point3d(x.Mid, y.Mid, 0.0));
+                return;
+            }
+
+            // Quadrant index: bit 0 picks the right half of x, bit 1 the upper half of y. Each
+            // quadrant is visited in the order of this tilt and walked with its own tilt.
+            for (int k = 0; k < 4; k++)
+            {
+                int q = order[tilt][k];
+                Interval qx = (q & 1) == 0 ? new Interval(x.T0, x.Mid) : new Interval(x.Mid, x.T1);
+                Interval qy = (q & 2) == 0 ? new Interval(y.T0, y.Mid) : new Interval(y.Mid, y.T1);
+                Hilbert(qx, qy, subdivide, this.tilt[tilt][k], points);
+            }
         }
     }
 }

@@ -16,18 +16,18 @@ Namespace SurfaceComponents.MeshUtil
   ''' value at a time through a property dialog.
   ''' </summary>
   Public Class Param_RhinoMeshSettings
-    Inherits EH_PersistentParam(Of RhMesherSettings)
+    Inherits GH_PersistentParam(Of RhMesherSettings)
     Public Sub New()
-      MyBase.New(New EH_InstanceDescription("Mesher Settings", "Mesh", "Represents a list of Meshing settings.", "Params", "Geometry"), False)
+      MyBase.New(New GH_InstanceDescription("Mesher Settings", "Mesh", "Represents a list of Meshing settings.", "Params", "Geometry"), False)
     End Sub
 
-    Public Overrides ReadOnly Property ExposeInUI() As Boolean
+    Public Overrides ReadOnly Property Exposure() As GH_Exposure
       Get
-        Return False
+        Return GH_Exposure.hidden
       End Get
     End Property
 
-    Public Overrides ReadOnly Property Icon_24x24() As System.Drawing.Bitmap
+    Protected Overrides ReadOnly Property Icon() As System.Drawing.Bitmap
       Get
         Return Nothing
       End Get
@@ -39,7 +39,7 @@ Namespace SurfaceComponents.MeshUtil
       End Get
     End Property
 
-    Protected Overrides Function Prompt_Singular(ByRef value As RhMesherSettings) As IRhinoCommand.result
+    Protected Overrides Function Prompt_Singular(ByRef value As RhMesherSettings) As GH_GetterResult
       ' A missing value falls back to a fresh set of defaults.
       Dim defaultvalue As RhMesherSettings = value
       If defaultvalue Is Nothing Then defaultvalue = RhMesherSettings.Default
@@ -50,23 +50,23 @@ Namespace SurfaceComponents.MeshUtil
       Dim dialog As New RhMesherSettingsDialog
       ' The grid shows the proxy, whose setters clamp input and write straight into meshOptions.
       dialog.propSettings.SelectedObject = meshOptions.EmitProxy
-      EH_WindowsFormUtil.CenterFormOnCursor(dialog, True)
+      GH_WindowsFormUtil.CenterFormOnCursor(dialog, True)
 
       Dim prompt_rc As DialogResult = dialog.ShowDialog
       If prompt_rc = DialogResult.OK Then
         value = meshOptions
-        Return IRhinoCommand.result.success
-      Else : Return IRhinoCommand.result.cancel
+        Return GH_GetterResult.success
+      Else : Return GH_GetterResult.cancel
       End If
     End Function
 
-    Protected Overrides Function Prompt_Plural(ByVal values As List(Of RhMesherSettings)) As IRhinoCommand.result
+    Protected Overrides Function Prompt_Plural(ByRef values As List(Of RhMesherSettings)) As GH_GetterResult
       ' Prompting for several values is not supported.
-      Return IRhinoCommand.result.nothing
+      Return GH_GetterResult.cancel
     End Function
 
     Protected Overrides Sub Menu_AppendPromptOne(ByVal iMenu As ToolStripDropDown)
-      Menu_AppendGenericMenuItem(iMenu, "Set Mesh Options", AddressOf Menu_SetSingleClicked, Nothing, Nothing, True, False)
+      Menu_AppendItem(iMenu, "Set Mesh Options", AddressOf Menu_SetSingleClicked, True, False)
     End Sub
 
     ''' <summary>
@@ -80,19 +80,19 @@ Namespace SurfaceComponents.MeshUtil
       Dim values As RhMesherSettings
       ' With exactly one stored value, that value is edited. With several, the prompt starts from
       ' defaults. With none, defaults are used as well.
-      If m_PersistentData.Count = 1 Then
-        values = m_PersistentData(0)
-      ElseIf m_PersistentData.Count > 1 Then
+      If PersistentDataCount = 1 Then
+        values = PersistentData.FirstItem(False)
+      ElseIf PersistentDataCount > 1 Then
         values = Nothing
       Else : values = RhMesherSettings.Default
       End If
 
-      Dim rc As IRhinoCommand.result = Prompt_Singular(values)
-      If rc = IRhinoCommand.result.success Then
+      Dim rc As GH_GetterResult = Prompt_Singular(values)
+      If rc = GH_GetterResult.success Then
         ' On success, all earlier values are replaced by the single edited one and the solution is
         ' recomputed.
-        m_PersistentData.Clear()
-        m_PersistentData.Add(values)
+        PersistentData.Clear()
+        SetPersistentData(values)
         ExpireSolution(True)
       End If
     End Sub
@@ -100,12 +100,12 @@ Namespace SurfaceComponents.MeshUtil
   End Class
 
   '''<remarks>
-  ''' A wrapper class designed to getIEH_Goo type specifically for the Grasshopper template.
-  ''' This type should implement a range of getIEH_Goo doctrines without participating in the
+  ''' A wrapper class designed to getIGH_Goo type specifically for the Grasshopper template.
+  ''' This type should implement a range of getIGH_Goo doctrines without participating in the
   ''' Goo grand unified theory. That means no relationship with GH_Number or other types.
   '''</remarks>
   Public Class RhMesherSettings
-    Implements IEH_Goo
+    Implements IGH_Goo
 
 #Region "fields"
     ''' <summary>
@@ -151,7 +151,7 @@ Namespace SurfaceComponents.MeshUtil
 #End Region
 
 #Region "instance methods"
-    Public Function Duplicate() As IEH_Goo Implements Grasshopper.Kernel.Types.IEH_Goo.Duplicate
+    Public Function Duplicate() As IGH_Goo Implements Grasshopper.Kernel.Types.IGH_Goo.Duplicate
       Return DuplicateMesherSettings()
     End Function
     Public Function DuplicateMesherSettings() As RhMesherSettings
@@ -176,10 +176,16 @@ Namespace SurfaceComponents.MeshUtil
     ''' property here, so the dialog never changes them.
     ''' </summary>
     Public Class RhMesherSettings_Proxy
-      Inherits EH_GooProxy(Of RhMesherSettings)
+      Inherits GH_GooProxy(Of RhMesherSettings)
       Public Sub New(ByVal owner As RhMesherSettings)
         MyBase.New(owner)
       End Sub
+
+      Private ReadOnly Property m_owner As RhMesherSettings
+        Get
+          Return Owner
+        End Get
+      End Property
 
       Public Overrides ReadOnly Property IsParsable() As Boolean
         Get
@@ -317,7 +323,7 @@ Namespace SurfaceComponents.MeshUtil
       End Property
 
     End Class
-    Public Function EmitProxy() As IEH_GooProxy Implements Grasshopper.Kernel.Types.IEH_Goo.EmitProxy
+    Public Function EmitProxy() As IGH_GooProxy Implements Grasshopper.Kernel.Types.IGH_Goo.EmitProxy
       Return New RhMesherSettings_Proxy(Me)
     End Function
 #End Region
@@ -326,18 +332,23 @@ Namespace SurfaceComponents.MeshUtil
     '''<summary>
     ''' Always valid or nullify?
     '''</summary>
-    Public ReadOnly Property IsValid() As Boolean Implements Grasshopper.Kernel.Types.IEH_Goo.IsValid
+    Public ReadOnly Property IsValid() As Boolean Implements Grasshopper.Kernel.Types.IGH_Goo.IsValid
       Get
         ' There is no invalid state, so every instance reports valid.
         Return True
       End Get
     End Property
-    Public ReadOnly Property TypeDescription() As String Implements Grasshopper.Kernel.Types.IEH_Goo.TypeDescription
+    Public ReadOnly Property IsValidWhyNot() As String Implements Grasshopper.Kernel.Types.IGH_Goo.IsValidWhyNot
+      Get
+        Return String.Empty
+      End Get
+    End Property
+    Public ReadOnly Property TypeDescription() As String Implements Grasshopper.Kernel.Types.IGH_Goo.TypeDescription
       Get
         Return "Meshing algorithm settings"
       End Get
     End Property
-    Public ReadOnly Property TypeName() As String Implements Grasshopper.Kernel.Types.IEH_Goo.TypeName
+    Public ReadOnly Property TypeName() As String Implements Grasshopper.Kernel.Types.IGH_Goo.TypeName
       Get
         Return "Mesh Settings"
       End Get
@@ -348,16 +359,22 @@ Namespace SurfaceComponents.MeshUtil
     ''' <summary>
     ''' No conversion to or from other data types is offered.
     ''' </summary>
-    Public Function CastFrom(ByVal source As Object) As Boolean Implements Grasshopper.Kernel.Types.IEH_Goo.CastFrom
+    Public Function CastFrom(ByVal source As Object) As Boolean Implements Grasshopper.Kernel.Types.IGH_Goo.CastFrom
       Return False
     End Function
-    Public Function CastTo(Of T)(ByRef target As T) As Boolean Implements Grasshopper.Kernel.Types.IEH_Goo.CastTo
+    Public Function CastTo(Of T)(ByRef target As T) As Boolean Implements Grasshopper.Kernel.Types.IGH_Goo.CastTo
       Return False
+    End Function
+    ''' <summary>
+    ''' Scripts get the settings object itself.
+    ''' </summary>
+    Public Function ScriptVariable() As Object Implements Grasshopper.Kernel.Types.IGH_Goo.ScriptVariable
+      Return Me
     End Function
 #End Region
 
 #Region "overrides"
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements Grasshopper.Kernel.Types.IGH_Goo.ToString
       Dim subms As New List(Of String)
       If Me.m_bSimplePlanes Then subms.Add("Simple")
       If Me.m_bJaggedSeams Then subms.Add("Jagged")
@@ -393,7 +410,7 @@ Namespace SurfaceComponents.MeshUtil
     ''' <summary>
     ''' The key names here must match the ones Read asks for.
     ''' </summary>
-    Public Function Write(ByVal writer As GH_IWriter) As Boolean Implements Grasshopper.Kernel.Types.IEH_Goo.Write
+    Public Function Write(ByVal writer As GH_IWriter) As Boolean Implements GH_IO.GH_ISerializable.Write
       writer.SetBoolean("Refine", Me.m_bRefine)
       writer.SetBoolean("JaggedSeams", Me.m_bJaggedSeams)
       writer.SetBoolean("SimplePlanes", Me.m_bSimplePlanes)
@@ -410,7 +427,7 @@ Namespace SurfaceComponents.MeshUtil
     ''' <summary>
     ''' Every key is read unconditionally, so the data must have been written by Write.
     ''' </summary>
-    Public Function Read(ByVal reader As GH_IReader) As Boolean Implements Grasshopper.Kernel.Types.IEH_Goo.Read
+    Public Function Read(ByVal reader As GH_IReader) As Boolean Implements GH_IO.GH_ISerializable.Read
       Me.m_bRefine = reader.GetBoolean("Refine")
       Me.m_bJaggedSeams = reader.GetBoolean("JaggedSeams")
       Me.m_bSimplePlanes = reader.GetBoolean("SimplePlanes")

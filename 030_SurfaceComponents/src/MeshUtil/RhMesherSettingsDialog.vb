@@ -6,7 +6,7 @@ Namespace SurfaceComponents.MeshUtil
     ''' Applies the host's text rendering fix to the dialog's controls on load.
     ''' </summary>
     Private Sub RhMesherSettingsdialog_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-      EH_WindowsControlUtil.FixTextRenderingDefault(Me.Controls)
+      GH_WindowsControlUtil.FixTextRenderingDefault(Me.Controls)
     End Sub
   End Class
 End Namespace

@@ -1,4 +1,3 @@
-using IOComponents.Geometry;
 using System;
 
 namespace IOComponents.ModelAttributes

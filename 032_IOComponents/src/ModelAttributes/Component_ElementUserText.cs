@@ -7,7 +7,6 @@ using Grasshopper.Kernel.Data;
 using Grasshopper.Kernel.Parameters;
 using Grasshopper.Kernel.Types;
 using Grasshopper.Rhinoceros.Model;
-using IOComponents.Geometry;
 
 namespace IOComponents.ModelAttributes
 {

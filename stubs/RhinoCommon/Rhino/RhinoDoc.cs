@@ -1,9 +1,12 @@
 // Stand-in for the CAD host's document: it keeps its objects in memory.
 namespace Rhino
 {
-  public class RhinoDoc
+  public class RhinoDoc : System.IDisposable
   {
     static RhinoDoc s_active;
+
+    /// <summary>A document reference handed out by the host may be disposed; the document itself stays open.</summary>
+    public void Dispose() { }
 
     public static RhinoDoc ActiveDoc
     {
@@ -30,6 +33,8 @@ namespace Rhino
 
     /// <summary>A new empty document that is not shown; the template is not read.</summary>
     public static RhinoDoc CreateHeadless(string file3dmTemplatePath) { return new RhinoDoc(true); }
+    /// <summary>Reading model files is not modelled here (plain failure: null).</summary>
+    public static RhinoDoc OpenHeadless(string file3dmPath) { return null; }
     public static RhinoDoc FromRuntimeSerialNumber(uint serialNumber) { return s_docs.Find(d => d.RuntimeSerialNumber == serialNumber); }
     public uint RuntimeSerialNumber { get; }
     public DocObjects.Tables.ObjectTable Objects { get; }
@@ -79,6 +84,18 @@ namespace Rhino
     /// <summary>Writes the document to a file through the export plug-in for the file's extension.</summary>
     public bool Export(string filePath) { return WriteFile(filePath, new FileIO.FileWriteOptions()); }
     public bool WriteFile(string path, FileIO.FileWriteOptions options) { return PlugIns.FileExportPlugIn.WriteDocument(this, path, options); }
+    /// <summary>Exports with the options of the export: through the loaded export plug-in that offers the extension, else, for STL, through the stand-in's own writer.</summary>
+    public bool Export(string filePath, Collections.ArchivableDictionary options)
+    {
+      var extension = System.IO.Path.GetExtension(filePath ?? string.Empty);
+      if (PlugIns.FileExportPlugIn.OffersExtension(extension)) return WriteFile(filePath, new FileIO.FileWriteOptions());
+      if (string.Equals(extension, ".stl", System.StringComparison.OrdinalIgnoreCase))
+        return FileIO.StlWriter.Write(filePath, this, !(options != null && options.TryGetValue("BinaryFile", out var binary) && binary is bool b && !b));
+      RhinoApp.WriteLine("No export plug-in writes {0} files.", extension);
+      return false;
+    }
+    /// <summary>Writes the model as a model file: through the export plug-in that offers the extension (this stand-in has no writer of its own for the format).</summary>
+    public bool Write3dmFile(string path, FileIO.FileWriteOptions options) { return WriteFile(path, options ?? new FileIO.FileWriteOptions()); }
     public UnitSystem ModelUnitSystem { get; set; } = UnitSystem.Millimeters;
     /// <summary>Decimal places shown for model distances.</summary>
     public int ModelDistanceDisplayPrecision { get; set; } = 3;
@@ -150,6 +167,7 @@ namespace Rhino
     public double ModelSpaceHatchScale { get; set; } = 1.0;
     public bool ModelSpaceHatchScalingEnabled { get; set; }
     public bool ModelSpaceAnnotationScalingEnabled { get; set; } = true;
+    public bool LayoutSpaceAnnotationScalingEnabled { get; set; } = true;
     public double ModelSpaceTextScale { get; set; } = 1.0;
     public Geometry.MeshingParameterStyle MeshingParameterStyle { get; set; } = Geometry.MeshingParameterStyle.Fast;
     Geometry.MeshingParameters m_custom_meshing;
@@ -166,6 +184,8 @@ namespace Rhino
     public void SetCustomMeshingParameters(Geometry.MeshingParameters mp) { m_custom_meshing = mp; }
     DocObjects.Tables.NamedConstructionPlaneTable m_named_cplanes;
     public DocObjects.Tables.NamedConstructionPlaneTable NamedConstructionPlanes => m_named_cplanes ?? (m_named_cplanes = new DocObjects.Tables.NamedConstructionPlaneTable(this));
+    DocObjects.Tables.NamedLayerStateTable m_named_layer_states;
+    public DocObjects.Tables.NamedLayerStateTable NamedLayerStates => m_named_layer_states ?? (m_named_layer_states = new DocObjects.Tables.NamedLayerStateTable(this));
     DocObjects.Tables.NamedViewTable m_named_views;
     public DocObjects.Tables.NamedViewTable NamedViews => m_named_views ?? (m_named_views = new DocObjects.Tables.NamedViewTable(this));
 
@@ -206,6 +226,14 @@ namespace Rhino
     public double ModelAngleToleranceRadians { get; set; } = RhinoMath.ToRadians(1.0);
     public double ModelAngleToleranceDegrees { get { return RhinoMath.ToDegrees(ModelAngleToleranceRadians); } set { ModelAngleToleranceRadians = RhinoMath.ToRadians(value); } }
     public double PageAbsoluteTolerance { get; set; } = 0.001;
+    public double PageRelativeTolerance { get; set; } = 0.01;
+    public double PageAngleToleranceRadians { get; set; } = RhinoMath.ToRadians(1.0);
+    public int PageDistanceDisplayPrecision { get; set; } = 3;
+    /// <summary>The point of the model that maps to the world origin of linked and exported models.</summary>
+    public Geometry.Point3d ModelBasepoint { get; set; } = Geometry.Point3d.Origin;
+    /// <summary>The stand-in keeps no undo records, so no undo or redo is ever running.</summary>
+    public bool UndoActive => false;
+    public bool RedoActive => false;
 
     int m_undo_serial;
     public uint BeginUndoRecord(string description) { m_undo_open++; return (uint)(++m_undo_serial); }

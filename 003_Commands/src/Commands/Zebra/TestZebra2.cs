@@ -15,7 +15,7 @@ namespace Commands.Commands.Zebra
   /// Hidden test command that opens the zebra settings dialog.
   /// </summary>
   [CommandStyle(Rhino.Commands.Style.Hidden)]
-  public class TestZebra2 : Command
+  public class TestZebra2 : Rhino.Commands.Command
   {
     public override string EnglishName => "TestZebra2";
 

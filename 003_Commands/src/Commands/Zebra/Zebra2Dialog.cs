@@ -166,7 +166,7 @@ internal class Zebra2Dialog : CommandDialog
         var colorGap = new ColorDrawable("ColorGap", 1, 1) { AllowAlpha = true, FullWidth = true };
         var transparent = new CheckBox();
         // Two-way bound, so presets that set DiscardGap also update the checkbox.
-        transparent.CheckedBinding.BindDataContext(Binding.Property((IsophoteDisplayViewModel m) => m.DiscardGap), DualBindingMode.TwoWay);
+        transparent.CheckedBinding.BindDataContext(Binding.Property((IsophoteDisplayViewModel m) => m.DiscardGap).Convert(v => (bool?)v, v => v ?? false), DualBindingMode.TwoWay);
         _pickButton = new Button { Text = Localization.LocalizeString("Select", 1461) };
         _pickButton.Visible = false;
         _pickButton.Click += (s, e) =>

@@ -34,6 +34,19 @@ namespace Commands.UI.DraftAngleAnalysis
     }
 
     /// <summary>
+    /// The fixed entries of ViewProjectionsOptionList by index; UserEdit is a direction typed in,
+    /// which has no entry.
+    /// </summary>
+    public enum ViewProjectionOption
+    {
+      UserEdit = -1,
+      WorkPlaneAndView,
+      View,
+      ViewProjection,
+      TwoDirections
+    }
+
+    /// <summary>
     /// This is 0 when there is no active document. FromRuntimeSerialNumber then finds nothing, and
     /// every lookup below treats that as "no document".
     /// </summary>

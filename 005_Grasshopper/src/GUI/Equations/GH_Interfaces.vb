@@ -433,6 +433,9 @@ Namespace Grasshopper.Kernel
     Unloaded = 5
     Lock = 6
     Unlock = 7
+    Sticky = 8
+    SwitchToSingleDocumentMode = 9
+    UnloadServer = 10
   End Enum 'GH_DocumentContext
 
   Public Enum GH_DocumentRank
@@ -961,6 +964,9 @@ Namespace Grasshopper.Kernel
     Property Locked() As Boolean
     Property Phase() As GH_SolutionPhase
     Property MutableNickName() As Boolean
+    ReadOnly Property RuntimeMessageLevel() As GH_RuntimeMessageLevel
+    ReadOnly Property IsPreviewCapable() As Boolean
+    Property PreviewGeometry() As Boolean
   End Interface 'IGH_ActiveObject
 
 #Region " Attributes "
@@ -1028,6 +1034,8 @@ Namespace Grasshopper.Kernel
     Function IsPickPoint(pt As PointF) As Boolean
     Function IsPickPoint(rec As RectangleF, method As GH_PickBox) As Boolean
     Function IsMenuPoint(pt As PointF) As Boolean
+    ''' <summary>Gets whether runtime messages of the owner may show as a balloon.</summary>
+    ReadOnly Property AllowMessageBalloon As Boolean
     Function IsTtipPoint(pt As PointF) As Boolean
     Function TooltipSetup(tooltip As IGH_Tooltip, canvas_location As PointF) As Boolean
     ReadOnly Property IsTopLevel As Boolean
@@ -1060,6 +1068,7 @@ Namespace Grasshopper.Kernel
     ReadOnly Property Address As String
     ReadOnly Property Website As String
     ReadOnly Property Copyright As String
+    ReadOnly Property IsEmpty As Boolean
 #End Region 'Fields
   End Interface 'IGH_Author
 
@@ -1514,6 +1523,8 @@ Namespace Grasshopper.Kernel
     Inherits IGH_Component
 
     Sub RequestTaskCancellation()
+    ''' <summary>Gets or sets whether the component solves its iterations as parallel tasks.</summary>
+    Property UseTasks As Boolean
   End Interface 'IGH_TaskCapableComponent
 
   ''' <summary>

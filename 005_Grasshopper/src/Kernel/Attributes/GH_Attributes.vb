@@ -14,7 +14,7 @@ Namespace Grasshopper.Kernel.Attributes
     Private m_parent As IGH_Attributes
     Private m_pivot As PointF
     Private m_bounds As RectangleF
-    Private m_selected As Boolean
+    Protected m_selected As Boolean
     Private m_layoutExpired As Boolean = True
 
     Public Sub New(ByVal owner As T)
@@ -134,7 +134,7 @@ Namespace Grasshopper.Kernel.Attributes
     End Property
 
     ''' <summary>Whether runtime messages of the owner may be drawn as a balloon above these attributes.</summary>
-    Public Overridable ReadOnly Property AllowMessageBalloon As Boolean
+    Public Overridable ReadOnly Property AllowMessageBalloon As Boolean Implements IGH_Attributes.AllowMessageBalloon
       Get
         Return True
       End Get

@@ -395,7 +395,7 @@ Namespace Grasshopper.Kernel.Components
     ''' <summary>Changes whenever a solution produced a new set of items.</summary>
     Private Function GetRenderHash() As Integer Implements IGH_CustomPreviewObject.GetRenderHash
       If _items Is Nothing Then Return 0
-      Return Runtime.CompilerServices.RuntimeHelpers.GetHashCode(_items) Xor _items.Count
+      Return System.Runtime.CompilerServices.RuntimeHelpers.GetHashCode(_items) Xor _items.Count
     End Function
 
     ''' <summary>Sends the mesh items with their render materials down the pipeline.</summary>

@@ -132,6 +132,8 @@ Namespace Grasshopper.Kernel.Components
   '''</summary>
   Friend NotInheritable Class GH_PlaceholderFloatingAttributes
     Inherits GH_Attributes(Of GH_PlaceholderParameter)
+    Private _Bounds As RectangleF
+    Private _Pivot As PointF
 
     '''<summary>
     ''' Creates new Placeholder stub Attributes.
@@ -233,6 +235,8 @@ Namespace Grasshopper.Kernel.Components
   ''' </summary>
   Friend NotInheritable Class GH_PlaceholderComponentAttributes
     Inherits Attributes.GH_ComponentAttributes
+    Private _Bounds As RectangleF
+    Private _Pivot As PointF
 
     Public Sub New(ByVal owner As GH_PlaceholderComponent)
       MyBase.New(owner)
@@ -338,6 +342,11 @@ Namespace Grasshopper.Kernel.Components
   Partial Friend NotInheritable Class GH_PlaceholderParameter
     Inherits GH_Param(Of IGH_Goo)
     Implements IGH_PlaceholderObject
+
+    Private _objectGuid As Guid
+    Private _objectName As String
+    Private _PluginInfo As GH_Document.PluginInfo
+    Private _chunk As GH_Chunk
 
     ''' <summary>
     ''' Names are passed in empty. The Name property returns the saved type name instead.
@@ -481,11 +490,17 @@ Namespace Grasshopper.Kernel.Components
     Inherits GH_Component
     Implements IGH_PlaceholderObject
 
+    Private _objectGuid As Guid
+    Private _objectName As String
+    Private _PluginInfo As GH_Document.PluginInfo
+    Private _chunk As GH_Chunk
+
     ''' <summary>
     ''' The placeholder component has no parameters of its own. RegisterInputParams and
     ''' RegisterOutputParams add none, and Read builds them from the file.
     ''' </summary>
     Public Sub New(objectTypeGuid As Guid, objectTypeName As String, plugin As GH_Document.PluginInfo)
+      MyBase.New(String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
       Me._objectGuid = objectTypeGuid
       Me._objectName = objectTypeName
       Me._PluginInfo = plugin

@@ -603,7 +603,7 @@ Namespace Grasshopper.Kernel.Components
       pManager.AddGeometryParameter("Geometry", "G", "Geometry to group", GH_ParamAccess.list)
       pManager.AddTextParameter("Name", "N", "Group name", GH_ParamAccess.item)
       For i As Integer = 0 To 2
-        pManager.Item(i).Optional = True
+        pManager(i).Optional = True
       Next
     End Sub
     Protected Overrides Sub RegisterOutputParams(ByVal pManager As Kernel.GH_Component.GH_OutputParamManager)

@@ -157,7 +157,7 @@ Namespace Grasshopper.Kernel.Data
 
         If (IsItem) Then
           value = evaluator.Evaluate(_item)
-          If (value.Type = GH_VariantType.Invalid) Then Return False
+          If (value.Type = GH_VariantType.unknown) Then Return False
           If (value.Type = GH_VariantType.int) Then
             index = value._Int
           ElseIf (value.Type = GH_VariantType.double) Then
@@ -178,7 +178,7 @@ Namespace Grasshopper.Kernel.Data
         Dim ints As Integer() = New Integer(_path.Count - 1) {}
         For i As Integer = 0 To _path.Count - 1
           value = evaluator.Evaluate(_path(i))
-          If (value.Type = GH_VariantType.Invalid) Then Return False
+          If (value.Type = GH_VariantType.unknown) Then Return False
           If (value.Type = GH_VariantType.int) Then
             ints(i) = value._Int
           ElseIf (value.Type = GH_VariantType.double) Then
@@ -200,6 +200,16 @@ Namespace Grasshopper.Kernel.Data
       End Try
     End Function
 
+    ''' <summary>
+    ''' The items of a branch as a typed list; items of another type become Nothing.
+    ''' </summary>
+    Private Shared Function ToListOfT(Of T As IGH_Goo)(ByVal list As IList) As List(Of T)
+      Dim rc As New List(Of T)(list.Count)
+      For Each item As Object In list
+        If TypeOf item Is T Then rc.Add(DirectCast(item, T)) Else rc.Add(Nothing)
+      Next
+      Return rc
+    End Function
     Public Shared Sub PerformLexicalReplace(Of T As IGH_Goo)(source As GH_Lexer, target As GH_Lexer, structure_in As IGH_Structure, structure_out As GH_Structure(Of T))
 
       If (source.Path.Count = 0) Then Return

@@ -482,6 +482,48 @@ Namespace Grasshopper.Kernel.Data
         End Function
 
         ''' <summary>
+        ''' Returns a new path and leaves Me unchanged. Example: {0;1} with 7 gives {7;0;1}.
+        ''' </summary>
+        Public Function PrependElement(ByVal index As Integer) As GH_Path
+            Dim elPath As New GH_Path
+            ReDim elPath.m_path(Me.m_path.Length)
+            elPath.m_path(0) = index
+            Array.Copy(Me.m_path, 0, elPath.m_path, 1, Me.m_path.Length)
+            Return elPath
+        End Function
+
+        ''' <summary>
+        ''' Splits text shaped like a path, "{a;b;c}" with an optional item part "(i)" or "[i]",
+        ''' into the texts of its elements and of its item. The elements are not parsed. Returns
+        ''' False when the text has no braces.
+        ''' </summary>
+        Public Shared Function SplitPathLikeString(ByVal text As String, ByRef pathParts As String(), ByRef itemPart As String) As Boolean
+            pathParts = Nothing
+            itemPart = Nothing
+            If String.IsNullOrEmpty(text) Then Return False
+            text = text.Trim()
+            Dim open As Integer = text.IndexOf("{"c)
+            Dim close As Integer = text.IndexOf("}"c)
+            If open <> 0 OrElse close < open Then Return False
+            Dim inner As String = text.Substring(open + 1, close - open - 1).Trim()
+            If inner.Length = 0 Then
+                pathParts = New String() {}
+            Else
+                pathParts = inner.Split(";"c)
+                For i As Integer = 0 To pathParts.Length - 1
+                    pathParts(i) = pathParts(i).Trim()
+                Next
+            End If
+            Dim rest As String = text.Substring(close + 1).Trim()
+            If rest.Length = 0 Then Return True
+            If (rest.StartsWith("(") AndAlso rest.EndsWith(")")) OrElse (rest.StartsWith("[") AndAlso rest.EndsWith("]")) Then
+                itemPart = rest.Substring(1, rest.Length - 2).Trim()
+                Return True
+            End If
+            Return False
+        End Function
+
+        ''' <summary>
         ''' Returns a new path and leaves Me unchanged. Example: {0;1} with 7 gives {0;1;7}.
         ''' </summary>
         Public Function AppendElement(ByVal index As Integer) As GH_Path

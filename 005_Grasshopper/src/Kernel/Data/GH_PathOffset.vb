@@ -140,7 +140,7 @@ Namespace Grasshopper.Kernel.Data
       rel_path = New GH_Path(path)
       rel_index += m_item_shift
 
-      For q As Integer = 0 To rel_path.m_idx.Length - 1
+      For q As Integer = 0 To rel_path.Length - 1
         rel_path(q) += m_path_shift(q)
       Next
 

@@ -412,7 +412,7 @@ Namespace Grasshopper.Kernel.Data
     ''' </summary>
     ReadOnly Property Branch(ByVal path As GH_Path) As System.Collections.IList Implements IGH_Structure.Branch
       Get
-        Return Me.Item(path)
+        Return Me.DataList(path)
       End Get
     End Property
 
@@ -421,7 +421,7 @@ Namespace Grasshopper.Kernel.Data
     ''' </summary>
     ReadOnly Property Branch(ByVal index As Integer) As System.Collections.IList Implements IGH_Structure.Branch
       Get
-        Return Me.Item(index)
+        Return Me.DataList(index)
       End Get
     End Property
 
@@ -504,7 +504,7 @@ Namespace Grasshopper.Kernel.Data
     ''' If False, the first item is returned even if it is the null reference.
     ''' </param>
     ''' <returns>The first element available in this structure.</returns>
-    Public Overloads ReadOnly Property FirstItem(ByVal filter_nulls As Boolean) As T
+    Public Overloads ReadOnly Property FirstItem(Optional ByVal filter_nulls As Boolean = False) As T
       Get
         If (Me.PathCount = 0) Then Return Nothing
 

@@ -654,9 +654,9 @@ Namespace Grasshopper.Kernel.Data
         Dim op As String = operatorTexts(i - 1)
         Select Case op
           Case GH_TreeRules.AndOperator
-            ops.Add(GH_RuleOperator.And)
+            ops.Add(GH_RuleOperator.Conjunction)
           Case GH_TreeRules.OrOperator
-            ops.Add(GH_RuleOperator.Or)
+            ops.Add(GH_RuleOperator.Disjunction)
           Case Else
             Throw New RuleException("Unknown rule operator: {0}", operatorTexts(i - 1))
         End Select

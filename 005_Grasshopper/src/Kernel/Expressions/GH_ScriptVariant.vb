@@ -411,7 +411,7 @@ Namespace Grasshopper.Kernel.Expressions
     Public Shared Operator IsTrue(ByVal A As GH_ScriptVariant) As Boolean
       If A Is Nothing Then
         Return False
-      ElseIf A.m_type = GH_ScriptVariantType.underfined Then
+      ElseIf A.m_type = GH_ScriptVariantType.[nothing] Then
         Return False
       ElseIf A.m_type = GH_ScriptVariantType.boolean Then
         Return A.Boolean
@@ -429,7 +429,7 @@ Namespace Grasshopper.Kernel.Expressions
     Public Shared Operator IsFalse(ByVal A As GH_ScriptVariant) As Boolean
       If A Is Nothing Then
         Return True
-      ElseIf A.m_type = GH_ScriptVariantType.underfined Then
+      ElseIf A.m_type = GH_ScriptVariantType.[nothing] Then
         Return True
       ElseIf A.m_type = GH_ScriptVariantType.boolean Then
         Return Not A.[Boolean]
@@ -789,7 +789,7 @@ Namespace Grasshopper.Kernel.Expressions
         Return False
       ElseIf A.m_type <> B.m_type Then
         Return False
-      ElseIf A.m_type = GH_ScriptVariantType.underfined Then
+      ElseIf A.m_type = GH_ScriptVariantType.[nothing] Then
         ' Every branch below compares B through the same typed getter as A. This is valid only
         ' because the kinds were already checked to be identical.
         Return True
@@ -834,7 +834,7 @@ Namespace Grasshopper.Kernel.Expressions
         Return True
       ElseIf A.m_type <> B.m_type Then
         Return True
-      ElseIf A.m_type = GH_ScriptVariantType.underfined Then
+      ElseIf A.m_type = GH_ScriptVariantType.[nothing] Then
         Return False
       ElseIf A.m_type = GH_ScriptVariantType.boolean Then
         Return Not (A.Boolean = B.Boolean)
@@ -874,7 +874,7 @@ Namespace Grasshopper.Kernel.Expressions
       ElseIf A.m_type <> B.m_type Then
         ThrowOperatorException("< (less than)", A.m_type, B.m_type)
         Return False
-      ElseIf A.m_type = GH_ScriptVariantType.underfined Then
+      ElseIf A.m_type = GH_ScriptVariantType.[nothing] Then
         Return False
       ElseIf A.m_type = GH_ScriptVariantType.boolean Then
         Return (If(A.Boolean, 1, 0)) > (If(B.Boolean, 1, 0))
@@ -915,7 +915,7 @@ Namespace Grasshopper.Kernel.Expressions
       ElseIf A.m_type <> B.m_type Then
         ThrowOperatorException("> (more than)", A.m_type, B.m_type)
         Return False
-      ElseIf A.m_type = GH_ScriptVariantType.underfined Then
+      ElseIf A.m_type = GH_ScriptVariantType.[nothing] Then
         Return False
       ElseIf A.m_type = GH_ScriptVariantType.boolean Then
         Return (If(A.Boolean, 1, 0)) < (If(B.Boolean, 1, 0))
@@ -953,7 +953,7 @@ Namespace Grasshopper.Kernel.Expressions
       ElseIf A.m_type <> B.m_type Then
         ThrowOperatorException("<= (less than or equal to)", A.m_type, B.m_type)
         Return False
-      ElseIf A.m_type = GH_ScriptVariantType.underfined Then
+      ElseIf A.m_type = GH_ScriptVariantType.[nothing] Then
         Return False
       ElseIf A.m_type = GH_ScriptVariantType.boolean Then
         Return (If(A.Boolean, 1, 0)) >= (If(B.Boolean, 1, 0))
@@ -991,7 +991,7 @@ Namespace Grasshopper.Kernel.Expressions
       ElseIf A.m_type <> B.m_type Then
         ThrowOperatorException(">= (more than or equal to)", A.m_type, B.m_type)
         Return False
-      ElseIf A.m_type = GH_ScriptVariantType.underfined Then
+      ElseIf A.m_type = GH_ScriptVariantType.[nothing] Then
         Return False
       ElseIf A.m_type = GH_ScriptVariantType.boolean Then
         Return (If(A.Boolean, 1, 0)) <= (If(B.Boolean, 1, 0))

@@ -388,7 +388,7 @@ Namespace Grasshopper.Kernel.Graphs
         Return
       Else
         Render_GraphBackground(G, m_region, True)
-        If (m_graph.Draw_PreRenderGrid(G, Me) <> GH_GraphDrawStyle.Suppress) Then
+        If (m_graph.Draw_PreRenderGrid(G, Me) <> GH_GraphDrawInstruction.skip) Then
           Render_GraphGrid(G, m_region)
         End If
         m_graph.Draw_PostRenderGrid(G, Me)
@@ -420,13 +420,13 @@ Namespace Grasshopper.Kernel.Graphs
 
       ' Drawing order sets stacking: background, grid, samples, graph, grips, tags. Post-render
       ' hooks run even when the pre-render hook suppresses the default drawing.
-      If (m_graph.Draw_PreRenderGraph(G, Me) <> GH_GraphDrawStyle.Suppress) Then
+      If (m_graph.Draw_PreRenderGraph(G, Me) <> GH_GraphDrawInstruction.skip) Then
         Internal_Render_Graph(G)
       End If
       m_graph.Draw_PostRenderGraph(G, Me)
       Internal_Render_Grips(G)
       If Not (bIncludeDomainTags) Then Return
-      If (m_graph.Draw_PreRenderTags(G, Me) <> GH_GraphDrawStyle.Suppress) Then
+      If (m_graph.Draw_PreRenderTags(G, Me) <> GH_GraphDrawInstruction.skip) Then
         Internal_Render_TagX(G, m_region, m_x0, m_x1)
         Internal_Render_TagY(G, m_region, m_y0, m_y1)
       End If
@@ -474,7 +474,7 @@ Namespace Grasshopper.Kernel.Graphs
       ' Grips are drawn only when they fall within the region grown by one unit.
       box.Inflate(1, 1)
       For i As Integer = 0 To m_graph.Grips.Count - 1
-        If (m_graph.Draw_PreRenderGrip(G, Me, i) <> GH_GraphDrawStyle.Suppress) Then
+        If (m_graph.Draw_PreRenderGrip(G, Me, i) <> GH_GraphDrawInstruction.skip) Then
           Dim gg As GH_GraphGrip = m_graph.Grips(i)
           Dim GX As Single = ToRegionBox_x(gg.X)
           Dim GY As Single = ToRegionBox_y(gg.Y)

@@ -27,6 +27,12 @@ Namespace Grasshopper.Kernel.Graphs
 
     Event GraphChanged(sender As IGH_Graph, bIntermediate As Boolean)
 
+    ReadOnly Property GraphTypeID As Guid
+    ReadOnly Property Name As String
+    ReadOnly Property Description As String
+    ReadOnly Property Icon_16x16 As Image
+    ReadOnly Property IsValid As Boolean
+    ReadOnly Property Grips As List(Of GH_GraphGrip)
     Sub OnGraphChanged(bIntermediate As Boolean)
     Function EmitProxyObject() As IGH_GraphProxyObject
     Function Duplicate() As IGH_Graph

@@ -98,6 +98,7 @@ Namespace Grasshopper.Kernel.Parameters
         Implements IGH_PreviewObject
         Implements IGH_BakeAwareObject
         Implements IRcpAwareObject
+        Private m_hidden As Boolean
 
         ''' <summary>
         ''' Initializes a new instance of the <see cref="Param_Circle"/> class.

@@ -125,6 +125,7 @@ Namespace Grasshopper.Kernel.Parameters
         Implements IGH_PreviewObject
         Implements IGH_BakeAwareObject
         Implements IGH_RenderAwareObject
+        Private m_hidden As Boolean
 
         ''' <summary>
         ''' Initializes a new instance of the <see cref="Param_Box"/> class.
@@ -290,6 +291,7 @@ Namespace Grasshopper.Kernel.Parameters
         Implements IGH_PreviewObject
         Implements IGH_BakeAwareObject
         Implements IGH_RenderAwareObject
+        Private m_hidden As Boolean
 
         ''' <summary>
         ''' Initializes a new instance of the <see cref="Param_Brep"/> class.

@@ -168,6 +168,11 @@ Namespace Grasshopper.Kernel.Parameters
       Return New ToolStripMenuItem(PickOneDirectory, Nothing, AddressOf Menu_SingleDirectoryClicked)
     End Function
 
+    Private Const PickOneNewFile As String = "Select new file location"
+    Private Const PickOneOldFile As String = "Select one existing file"
+    Private Const PickMultipleOldFiles As String = "Select many existing files"
+    Private Const PickOneDirectory As String = "Select a directory"
+
     Private Sub Menu_SingleExistingItemClicked(ByVal sender As Object, ByVal e As EventArgs)
       Using dialog = New Eto.Forms.OpenFileDialog() With _
                       {

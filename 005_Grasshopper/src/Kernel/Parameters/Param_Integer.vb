@@ -202,7 +202,7 @@ Namespace Grasshopper.Kernel.Parameters
         End If
 
         If HasNamedValues Then
-          Dim builder = New Text.StringBuilder()
+          Dim builder = New System.Text.StringBuilder()
           ' Two line breaks separate the range line from the list only when a range line exists.
           If Not String.IsNullOrEmpty(rangeDescription) Then
             builder.AppendLine()

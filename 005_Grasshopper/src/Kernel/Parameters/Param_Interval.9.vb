@@ -41,7 +41,7 @@ Namespace Grasshopper.Kernel.Parameters
     Protected Overloads Function Prompt_Number(ByVal prompt As String, ByRef value As Double, Optional ByVal [default] As Double = Double.NaN) As GH_GetterResult
       Dim gn As New GetNumber()
       gn.SetCommandPrompt(prompt)
-      If RhinoMath.IsValidDouble([default]) Then
+      If Rhino.RhinoMath.IsValidDouble([default]) Then
         gn.AcceptNothing(True)
         gn.SetDefaultNumber([default])
       End If
@@ -182,7 +182,7 @@ done:
           If proxy.FromString(strData) Then
             ' The parsed value is copied into a new GH_Interval instead of storing the proxy's
             ' owner.
-            PersistentData.Add(New GH_Interval(DirectCast(proxy.ProxyOwner, GH_Interval).Value))
+            PersistentData.Append(New GH_Interval(DirectCast(proxy.ProxyOwner, GH_Interval).Value))
           End If
         End If
 
@@ -198,7 +198,7 @@ done:
     Protected Overrides Function Menu_CustomMultiValueItem() As System.Windows.Forms.ToolStripMenuItem
       Dim TextBox As New GUI.GH_GenericDataMultiLineTextBox
       TextBox.SetTargetType(New GH_Interval)
-      TextBox.SetValues(PersistentData)
+      TextBox.SetValues(PersistentData.FlattenData())
       TextBox.Width = 200
       TextBox.Height = 250
       Dim Menu_Custom As New System.Windows.Forms.ToolStripMenuItem("Set Multiple Intervals")
@@ -210,7 +210,7 @@ done:
         Dim TextBox As GUI.GH_GenericDataMultiLineTextBox = DirectCast(sender.Control, GUI.GH_GenericDataMultiLineTextBox)
         ' Every stored interval is replaced with whatever the multi-line box parses.
         ClearPersistentData()
-        PersistentData.AddRange(TextBox.GetValues(Of GH_Interval))
+        PersistentData.AppendRange(TextBox.GetValues(Of GH_Interval))
         If (Control.ModifierKeys = Keys.Shift) OrElse (Control.ModifierKeys = Keys.Control) Then
           sender.CloseEntireMenuStructure()
         End If

@@ -74,7 +74,7 @@ Namespace Grasshopper.Kernel.Parameters
         conduit.Enabled = False
         conduit.Dispose()
       Next
-      For Each gumball In m_gumballs
+      For Each gumball As GumballObject In m_gumballs
         gumball.Dispose()
       Next
       m_conduits.Clear()
@@ -166,6 +166,8 @@ Namespace Grasshopper.Kernel.Parameters
 
     Partial Private Class MouseHandler
       Inherits MouseCallback
+      Friend Document As GH_Document
+      Private PreviousViewportPoint As System.Drawing.Point?
       Public Sub New(owner As Param_PointCloudAttributes)
         MyBase.New()
         m_attributes = owner

@@ -228,6 +228,49 @@ Namespace Grasshopper.Kernel.Special
     ''' <summary>
     ''' Tests whether a point is in a valid pick region for this object.
     ''' </summary>
+    Private Function IsPickPoint(ByVal pt As PointF) As Boolean Implements IGH_Attributes.IsPickPoint
+      Return IsPickRegion(pt)
+    End Function
+    Private Function IsPickPoint(ByVal rec As RectangleF, ByVal method As GH_PickBox) As Boolean Implements IGH_Attributes.IsPickPoint
+      Return IsPickRegion(rec, method)
+    End Function
+    Private Function IsTtipPoint(ByVal pt As PointF) As Boolean Implements IGH_Attributes.IsTtipPoint
+      Return IsTooltipRegion(pt)
+    End Function
+    ''' <summary>
+    ''' Groups show no tooltip of their own.
+    ''' </summary>
+    Private Function TooltipSetup(ByVal tooltip As IGH_Tooltip, ByVal canvas_location As PointF) As Boolean Implements IGH_Attributes.TooltipSetup
+      Return False
+    End Function
+    ''' <summary>
+    ''' The content of a group is its whole outline.
+    ''' </summary>
+    Public Property ContentBox As RectangleF Implements IGH_Attributes.ContentBox
+      Get
+        Return Bounds
+      End Get
+      Set(value As RectangleF)
+        Bounds = value
+      End Set
+    End Property
+    ''' <summary>
+    ''' Groups have no runtime messages, so there is no balloon.
+    ''' </summary>
+    Public ReadOnly Property BalloonBox As Rectangle Implements IGH_Attributes.BalloonBox
+      Get
+        Return Rectangle.Empty
+      End Get
+    End Property
+    Private Sub Render(ByVal iCanvas As GH_Canvas, ByVal iChannel As GH_CanvasChannel) Implements IGH_Attributes.Render
+      RenderToCanvas(iCanvas, iChannel)
+    End Sub
+    ''' <summary>
+    ''' The menu of a group opens anywhere a pick selects it.
+    ''' </summary>
+    Private Function IsMenuPoint(ByVal pt As PointF) As Boolean Implements IGH_Attributes.IsMenuPoint
+      Return IsPickRegion(pt)
+    End Function
     Public Function IsPickRegion(ByVal point As PointF) As Boolean Implements IGH_Attributes.IsPickRegion
       Dim path As GraphicsPath = Outline()
       If path Is Nothing Then Return False

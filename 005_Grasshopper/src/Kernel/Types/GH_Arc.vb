@@ -364,7 +364,7 @@ Namespace Grasshopper.Kernel.Types
           Dim r As Double = StringToNumber(Value)
           ' Input that is not a valid number sets the radius to 0, unlike the angle setters, which
           ' ignore such input.
-          If RhinoMath.IsValidDouble(r) Then
+          If Rhino.RhinoMath.IsValidDouble(r) Then
             Owner.m_value.Radius = r
           Else
             Owner.m_value.Radius = 0.0
@@ -390,7 +390,7 @@ Namespace Grasshopper.Kernel.Types
         Set(ByVal Value As String)
           Dim d As Double = StringToNumber(Value)
           ' An invalid number leaves the start angle unchanged.
-          If RhinoMath.IsValidDouble(d) Then
+          If Rhino.RhinoMath.IsValidDouble(d) Then
             Owner.m_value.StartAngleDegrees = d
           End If
         End Set
@@ -406,7 +406,7 @@ Namespace Grasshopper.Kernel.Types
         Set(ByVal Value As String)
           Dim d As Double = StringToNumber(Value)
           ' An invalid number leaves the end angle unchanged.
-          If RhinoMath.IsValidDouble(d) Then
+          If Rhino.RhinoMath.IsValidDouble(d) Then
             Owner.m_value.EndAngleDegrees = d
           End If
         End Set
@@ -422,7 +422,7 @@ Namespace Grasshopper.Kernel.Types
         Set(ByVal Value As String)
           Dim d As Double = StringToNumber(Value)
           ' The value is in radians and an invalid number is ignored.
-          If RhinoMath.IsValidDouble(d) Then
+          If Rhino.RhinoMath.IsValidDouble(d) Then
             Owner.m_value.StartAngle = d
           End If
         End Set
@@ -438,7 +438,7 @@ Namespace Grasshopper.Kernel.Types
         Set(ByVal Value As String)
           Dim d As Double = StringToNumber(Value)
           ' The value is in radians and an invalid number is ignored.
-          If RhinoMath.IsValidDouble(d) Then
+          If Rhino.RhinoMath.IsValidDouble(d) Then
             Owner.m_value.EndAngle = d
           End If
         End Set

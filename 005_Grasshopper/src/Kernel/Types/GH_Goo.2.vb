@@ -37,11 +37,25 @@ Partial Public MustInherit Class GH_GeometricGoo(Of T)
   End Function
 #End Region
 
+#Region "casting helpers"
+  ''' <summary>
+  ''' The last try of CastFrom, for geometry that is not a T. Types that can take other geometry
+  ''' override it; by default nothing converts.
+  ''' </summary>
+  Protected Overridable Function CastFromConvertible(geo As GeometryBase) As Boolean
+    Return False
+  End Function
+#End Region
+
 #Region "properties"
 
   Public Overrides ReadOnly Property IsValid() As Boolean
     Get
-      Return MyBase.IsValid
+      ' Geometry is valid when it is present and, for host geometry, valid itself.
+      If m_value Is Nothing Then Return False
+      Dim geo As GeometryBase = TryCast(m_value, GeometryBase)
+      If geo IsNot Nothing Then Return geo.IsValid
+      Return True
     End Get
   End Property
 
@@ -112,7 +126,7 @@ Partial Public MustInherit Class GH_GeometricGoo(Of T)
 
     If (TypeOf source Is T) Then
       ' An exact T is stored as a duplicate, so the source stays independent.
-      m_value = GH_Convert.DuplicateGeometry(CType(source, T))
+      m_value = GH_Convert.DuplicateGeometry(DirectCast(source, T))
       Return True
     End If
 
@@ -131,7 +145,7 @@ Partial Public MustInherit Class GH_GeometricGoo(Of T)
 
       ' A converted geometry that isn't a T gets one last try through CastFromConvertible.
       If (TypeOf geo Is T) Then
-        m_value = CType(geo, T)
+        m_value = DirectCast(CObj(geo), T)
         Return True
       End If
 

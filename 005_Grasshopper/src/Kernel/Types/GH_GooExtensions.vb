@@ -11,6 +11,7 @@ Namespace Grasshopper.Kernel.Types
         ''' </summary>
         ''' <param name="goo">Goo to test.</param>
         ''' <returns>True if <paramref name="goo"/> can access external data, false otherwise.</returns>
+        <System.Runtime.CompilerServices.Extension>
         Friend Function IsReferencedData(goo As IGH_Goo) As Boolean
             Dim rg = TryCast(goo, IGH_ReferencedData)
             If rg IsNot Nothing Then Return rg.IsReferencedData
@@ -28,6 +29,7 @@ Namespace Grasshopper.Kernel.Types
         ''' <param name="goo">Goo to test.</param>
         ''' <returns>True if <paramref name="goo"/>'s external data has been loaded, 
         ''' false if either it failed to load or <paramref name="goo"/> cannot access external data.</returns>
+        <System.Runtime.CompilerServices.Extension>
         Friend Function IsReferencedDataLoaded(goo As IGH_Goo) As Boolean
             Dim rg = TryCast(goo, IGH_ReferencedData)
             If rg IsNot Nothing Then Return rg.IsReferencedDataLoaded
@@ -46,6 +48,7 @@ Namespace Grasshopper.Kernel.Types
         ''' <param name="goo">Goo to test.</param>
         ''' <returns>True if <paramref name="goo"/>'s external data is loaded, 
         ''' false if either working data could not be loaded or <paramref name="goo"/> cannot access external data.</returns>
+        <System.Runtime.CompilerServices.Extension>
         Friend Function LoadReferencedData(goo As IGH_Goo) As Boolean
             Dim rg = TryCast(goo, IGH_ReferencedData)
             If rg IsNot Nothing Then Return rg.LoadReferencedData()
@@ -61,6 +64,7 @@ Namespace Grasshopper.Kernel.Types
         ''' Unloads external data.
         ''' </summary>
         ''' <param name="goo">Goo to unload.</param>
+        <System.Runtime.CompilerServices.Extension>
         Friend Sub UnloadReferencedData(goo As IGH_Goo)
             Dim rg = TryCast(goo, IGH_ReferencedData)
             If rg IsNot Nothing Then
@@ -80,6 +84,7 @@ Namespace Grasshopper.Kernel.Types
         ''' </summary>
         ''' <param name="goo">Goo to test.</param>
         ''' <returns>True if <paramref name="goo"/> can be internalised, false otherwise.</returns>
+        <System.Runtime.CompilerServices.Extension>
         Friend Function IsInternalisable(goo As IGH_Goo) As Boolean
             Dim rg = TryCast(goo, IGH_ReferencedData)
             If rg IsNot Nothing Then Return IsInternalisable(rg)
@@ -95,6 +100,7 @@ Namespace Grasshopper.Kernel.Types
         ''' Converts referenced data into a value type.
         ''' </summary>
         ''' <param name="goo">Goo to internalise.</param>
+        <System.Runtime.CompilerServices.Extension>
         Friend Sub InternalizeData(goo As IGH_Goo)
             ' IGH_InternaliseAwareData takes precedence. Such goo handles internalising entirely
             ' by itself.
@@ -127,6 +133,7 @@ Namespace Grasshopper.Kernel.Types
         ''' <param name="goo">Goo to test.</param>
         ''' <param name="obj">Object that owns <paramref name="goo"/>.</param>
         ''' <param name="table">Table to update with all remote IDs found in <paramref name="goo"/>.</param>
+        <System.Runtime.CompilerServices.Extension>
         Friend Sub RegisterRemoteIDs(goo As IGH_Goo, obj As IGH_ActiveObject, table As GH_GuidTable)
             If TypeOf goo Is IGH_GeometricGoo Then
                 Dim geo As IGH_GeometricGoo = CType(goo, IGH_GeometricGoo)

@@ -231,7 +231,7 @@ Namespace Grasshopper.Kernel.Types
         ' Primary conversion only, which is stricter than the Both conversion the property setters
         ' use.
         If GH_Convert.ToDouble(s(0), t0, GH_Conversion.Primary) AndAlso GH_Convert.ToDouble(s(1), t1, GH_Conversion.Primary) Then
-          m_value.Value = New Interval(t0, t1)
+          Owner.Value = New Interval(t0, t1)
           Return True
         End If
 
@@ -247,13 +247,13 @@ Namespace Grasshopper.Kernel.Types
       <RefreshProperties(RefreshProperties.All)>
       Public Property T0 As String
         Get
-          Return m_value.Value.T0.ToString()
+          Return Owner.Value.T0.ToString()
         End Get
         Set(value As String)
           Dim d As Double
           ' Text that does not parse leaves the interval unchanged.
           If GH_Convert.ToDouble(value, d, GH_Conversion.Both) Then
-            m_value.Value = New Interval(d, m_value.Value.T1)
+            Owner.Value = New Interval(d, Owner.Value.T1)
           End If
         End Set
       End Property
@@ -263,12 +263,12 @@ Namespace Grasshopper.Kernel.Types
       <RefreshProperties(RefreshProperties.All)>
       Public Property T1 As String
         Get
-          Return m_value.Value.T1.ToString()
+          Return Owner.Value.T1.ToString()
         End Get
         Set(value As String)
           Dim d As Double
           If GH_Convert.ToDouble(value, d, GH_Conversion.Both) Then
-            m_value.Value = New Interval(m_value.Value.T0, d)
+            Owner.Value = New Interval(Owner.Value.T0, d)
           End If
         End Set
       End Property
@@ -277,7 +277,7 @@ Namespace Grasshopper.Kernel.Types
       <Category("Properties")>
       Public ReadOnly Property Middle As String
         Get
-          Return m_value.Value.Mid.ToString()
+          Return Owner.Value.Mid.ToString()
         End Get
       End Property
 
@@ -285,14 +285,14 @@ Namespace Grasshopper.Kernel.Types
       <Category("Properties")>
       Public Property Length As String
         Get
-          Return m_value.Value.Length.ToString()
+          Return Owner.Value.Length.ToString()
         End Get
         Set(value As String)
           Dim z As Double
           If GH_Convert.ToDouble(value, z, GH_Conversion.Both) Then
             ' T0 stays fixed and T1 moves: T0 = 2 with length 3 gives (2,5). A negative length
             ' gives a decreasing interval.
-            m_value.Value = New Interval(m_value.Value.T0, m_value.Value.T0 + z)
+            Owner.Value = New Interval(Owner.Value.T0, Owner.Value.T0 + z)
           End If
         End Set
       End Property
@@ -301,12 +301,12 @@ Namespace Grasshopper.Kernel.Types
       <Category("Properties")>
       Public Property IsIncreasing As Boolean
         Get
-          Return m_value.Value.IsIncreasing
+          Return Owner.Value.IsIncreasing
         End Get
         Set(value As Boolean)
           ' A change swaps the ends, (5,2) becomes (2,5). Setting the current state does nothing.
-          If m_value.Value.IsIncreasing <> value Then
-            m_value.Value = New Interval(m_value.Value.T1, m_value.Value.T0)
+          If Owner.Value.IsIncreasing <> value Then
+            Owner.Value = New Interval(Owner.Value.T1, Owner.Value.T0)
           End If
         End Set
       End Property
@@ -316,12 +316,12 @@ Namespace Grasshopper.Kernel.Types
       Public Property IsNormalized As Boolean
         Get
           ' This is an exact comparison: only (0,1) is normalized, and (1,0) is not.
-          Return m_value.Value.T0 = 0.0 AndAlso m_value.Value.T1 = 1.0
+          Return Owner.Value.T0 = 0.0 AndAlso Owner.Value.T1 = 1.0
         End Get
         Set(value As Boolean)
           ' Setting False leaves the interval as it is.
           If value Then
-            m_value.Value = New Interval(0.0, 1.0)
+            Owner.Value = New Interval(0.0, 1.0)
           End If
         End Set
       End Property

@@ -190,7 +190,7 @@ Namespace Grasshopper.Kernel.Types
     Public Sub DrawViewportWires(args As GH_PreviewWireArgs) Implements IGH_PreviewData.DrawViewportWires
       ' Invalid lines are not drawn.
       If Not IsValid Then Return
-      args.Display.DrawLine(m_value, args.Color, args.Thickness)
+      args.Pipeline.DrawLine(m_value, args.Color, args.Thickness)
     End Sub
 
     Public Overrides Function EmitProxy() As IGH_GooProxy
@@ -216,16 +216,16 @@ Namespace Grasshopper.Kernel.Types
       <Description("X-component at start of line")>
       Public Property Ax() As String
         Get
-          Return m_value.Value.FromX.ToString
+          Return Owner.Value.FromX.ToString
         End Get
         Set(value As String)
           Dim v1 As Double
           If GH_Convert.ToDouble(value, v1, GH_Conversion.Both) Then
             ' Line is a structure returned by value, so it is copied, edited and assigned back
             ' whole.
-            Dim ln As Line = m_value.Value
+            Dim ln As Line = Owner.Value
             ln.From = New Point3d(v1, ln.FromY, ln.FromZ)
-            m_value.Value = ln
+            Owner.Value = ln
           End If
         End Set
       End Property
@@ -236,14 +236,14 @@ Namespace Grasshopper.Kernel.Types
       <Description("Y-component at start of line")>
       Public Property Ay() As String
         Get
-          Return m_value.Value.FromY.ToString
+          Return Owner.Value.FromY.ToString
         End Get
         Set(value As String)
           Dim v2 As Double
           If GH_Convert.ToDouble(value, v2, GH_Conversion.Both) Then
-            Dim ln As Line = m_value.Value
+            Dim ln As Line = Owner.Value
             ln.From = New Point3d(ln.FromX, v2, ln.FromZ)
-            m_value.Value = ln
+            Owner.Value = ln
           End If
         End Set
       End Property
@@ -254,14 +254,14 @@ Namespace Grasshopper.Kernel.Types
       <Description("Z-component at start of line")>
       Public Property Az() As String
         Get
-          Return m_value.Value.FromZ.ToString
+          Return Owner.Value.FromZ.ToString
         End Get
         Set(value As String)
           Dim v3 As Double
           If GH_Convert.ToDouble(value, v3, GH_Conversion.Both) Then
-            Dim ln As Line = m_value.Value
+            Dim ln As Line = Owner.Value
             ln.From = New Point3d(ln.FromX, ln.FromY, v3)
-            m_value.Value = ln
+            Owner.Value = ln
           End If
         End Set
       End Property
@@ -272,14 +272,14 @@ Namespace Grasshopper.Kernel.Types
       <Description("X-component at end of line")>
       Public Property Bx() As String
         Get
-          Return m_value.Value.ToX.ToString
+          Return Owner.Value.ToX.ToString
         End Get
         Set(value As String)
           Dim v1 As Double
           If GH_Convert.ToDouble(value, v1, GH_Conversion.Both) Then
-            Dim ln As Line = m_value.Value
+            Dim ln As Line = Owner.Value
             ln.[To] = New Point3d(v1, ln.ToY, ln.ToZ)
-            m_value.Value = ln
+            Owner.Value = ln
           End If
         End Set
       End Property
@@ -290,14 +290,14 @@ Namespace Grasshopper.Kernel.Types
       <Description("Y-component at end of line")>
       Public Property [By]() As String
         Get
-          Return m_value.Value.ToY.ToString
+          Return Owner.Value.ToY.ToString
         End Get
         Set(value As String)
           Dim v2 As Double
           If GH_Convert.ToDouble(value, v2, GH_Conversion.Both) Then
-            Dim ln As Line = m_value.Value
+            Dim ln As Line = Owner.Value
             ln.[To] = New Point3d(ln.ToX, v2, ln.ToZ)
-            m_value.Value = ln
+            Owner.Value = ln
           End If
         End Set
       End Property
@@ -308,14 +308,14 @@ Namespace Grasshopper.Kernel.Types
       <Description("Z-component at end of line")>
       Public Property Bz() As String
         Get
-          Return m_value.Value.ToZ.ToString
+          Return Owner.Value.ToZ.ToString
         End Get
         Set(value As String)
           Dim v3 As Double
           If GH_Convert.ToDouble(value, v3, GH_Conversion.Both) Then
-            Dim ln As Line = m_value.Value
+            Dim ln As Line = Owner.Value
             ln.[To] = New Point3d(ln.ToX, ln.ToY, v3)
-            m_value.Value = ln
+            Owner.Value = ln
           End If
         End Set
       End Property
@@ -325,15 +325,15 @@ Namespace Grasshopper.Kernel.Types
       <RefreshProperties(RefreshProperties.All)>
       Public Property Length() As String
         Get
-          Return m_value.Value.Length.ToString
+          Return Owner.Value.Length.ToString
         End Get
         Set(value As String)
           Dim v1 As Double
           If GH_Convert.ToDouble(value, v1, GH_Conversion.Both) Then
-            Dim ln As Line = m_value.Value
+            Dim ln As Line = Owner.Value
             ' The start point stays and the end point moves along the current direction.
             ln.Length = v1
-            m_value.Value = ln
+            Owner.Value = ln
           End If
         End Set
       End Property

@@ -20,11 +20,15 @@ Namespace Grasshopper.Kernel.Types
     Private Class GH_Proxy
       Inherits GH_GooProxy(Of GH_Transform)
 
+      Public Sub New(ByVal owner As GH_Transform)
+        MyBase.New(owner)
+      End Sub
+
       <Description("Number of unique partial transforms"), Category("Properties")>
       ReadOnly Property Count() As Integer
         Get
           ' Counted from the stored partial transforms, not derived from the matrix.
-          Return MyCast.CompoundTransforms.Count
+          Return Owner.CompoundTransforms.Count
         End Get
       End Property
 

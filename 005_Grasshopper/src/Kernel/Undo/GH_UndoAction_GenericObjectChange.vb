@@ -57,7 +57,7 @@ Public Class GH_UndoAction_GenericObjectChange
             ' Make wire connections.
             Me.m_wires.EnsureConnections(doc, True)
         Catch ex As Exception
-            Global_Proc.ASSERT(New Guid("{CC49BADA-D4FB-4014-8410-6D9D9AFC01D7}"), "An error occured in the GH_UndoAction_GenericObjectChange class: " & Global_Proc.lf & ex.Message)
+            ASSERT_Util.ASSERT(New Guid("{CC49BADA-D4FB-4014-8410-6D9D9AFC01D7}"), "An error occured in the GH_UndoAction_GenericObjectChange class: " & Global_Proc.lf & ex.Message)
         Finally
             ' Runs even if restoring fails, so the swap always completes.
             Me.m_data = buf
@@ -67,7 +67,7 @@ Public Class GH_UndoAction_GenericObjectChange
         ' Expired and laid out again whether restoring succeeded or not.
         obj.ExpireSolution(False)
         obj.Attributes.GetTopLevel.ExpireLayout()
-        obj.Attributes.GetTopLevel.Layout()
+        obj.Attributes.GetTopLevel.PerformLayout()
     End Sub
     Protected Overrides Sub Internal_Redo(ByVal doc As GH_Document)
         Internal_Undo(doc)

@@ -37,7 +37,7 @@ Namespace Grasshopper.Kernel.Undo
       Dim a As PointF = obj.Attributes.Pivot
       obj.Attributes.Pivot = m_pivot
       obj.Attributes.GetTopLevel.ExpireLayout()
-      obj.Attributes.GetTopLevel.Layout()
+      obj.Attributes.GetTopLevel.PerformLayout()
       m_pivot = a
     End Sub
     Protected Overrides Sub Object_Redo(ByVal doc As GH_Document, ByVal obj As IGH_DocumentObject)

@@ -25,7 +25,7 @@ Namespace Grasshopper.Kernel.Undo
     Public Sub New(ByVal obj As IGH_DocumentObject)
       MyBase.New(obj.InstanceGuid)
       m_pivot = obj.Attributes.Pivot
-      m_boundingbox = obj.Attributes.BoundingBox
+      m_boundingbox = obj.Attributes.Bounds
       m_contentbox = obj.Attributes.ContentBox
     End Sub
 
@@ -35,15 +35,15 @@ Namespace Grasshopper.Kernel.Undo
     ''' </summary>
     Protected Overrides Sub Object_Undo(ByVal doc As GH_Document, ByVal obj As IGH_DocumentObject)
       Dim a As PointF = obj.Attributes.Pivot
-      Dim b As RectangleF = obj.Attributes.BoundingBox
+      Dim b As RectangleF = obj.Attributes.Bounds
       Dim c As RectangleF = obj.Attributes.ContentBox
 
       obj.Attributes.Pivot = m_pivot
-      obj.Attributes.BoundingBox = m_boundingbox
+      obj.Attributes.Bounds = m_boundingbox
       obj.Attributes.ContentBox = m_contentbox
       ' Layout is expired and rebuilt only after all three values have been set.
       obj.Attributes.GetTopLevel.ExpireLayout()
-      obj.Attributes.GetTopLevel.Layout()
+      obj.Attributes.GetTopLevel.PerformLayout()
 
       m_pivot = a
       m_boundingbox = b
@@ -77,7 +77,7 @@ Namespace Grasshopper.Kernel.Undo
       obj.NickName = m_nickname
       obj.IconDisplayMode = m_iconmode
       obj.Attributes.GetTopLevel.ExpireLayout()
-      obj.Attributes.GetTopLevel.Layout()
+      obj.Attributes.GetTopLevel.PerformLayout()
 
       m_nickname = a
       m_iconmode = b
@@ -109,9 +109,9 @@ Namespace Grasshopper.Kernel.Undo
       End Get
     End Property
     Protected Overrides Sub Object_Undo(ByVal doc As GH_Document, ByVal obj As IGH_DocumentObject)
-      If Not TypeOf obj Is IGH_ActiveObject Then Throw New GH_UndoException("Object is not of type IGH_ActiveObject")
+      If Not TypeOf obj Is IGH_PreviewObject Then Throw New GH_UndoException("Object is not of type IGH_PreviewObject")
 
-      Dim a As IGH_ActiveObject = obj
+      Dim a As IGH_PreviewObject = DirectCast(obj, IGH_PreviewObject)
       Dim ll As Boolean = a.Locked
 
       a.Locked = m_locked
@@ -133,7 +133,7 @@ Namespace Grasshopper.Kernel.Undo
 
     Public Sub New(ByVal obj As IGH_ActiveObject)
       MyBase.New(obj.InstanceGuid)
-      m_hidden = obj.Hidden
+      m_hidden = DirectCast(obj, IGH_PreviewObject).Hidden
     End Sub
     ''' <summary>
     ''' Changing the hidden state expires the display, not the solution.
@@ -144,13 +144,13 @@ Namespace Grasshopper.Kernel.Undo
       End Get
     End Property
     Protected Overrides Sub Object_Undo(ByVal doc As GH_Document, ByVal obj As IGH_DocumentObject)
-      If Not TypeOf obj Is IGH_ActiveObject Then Throw New GH_UndoException("Object is not of type IGH_ActiveObject")
+      If Not TypeOf obj Is IGH_PreviewObject Then Throw New GH_UndoException("Object is not of type IGH_PreviewObject")
 
-      Dim a As IGH_ActiveObject = obj
+      Dim a As IGH_PreviewObject = DirectCast(obj, IGH_PreviewObject)
       Dim h As Boolean = a.Hidden
 
       a.Hidden = m_hidden
-      a.Attributes.GetTopLevel.ExpireLayout()
+      obj.Attributes.GetTopLevel.ExpireLayout()
 
       m_hidden = h
     End Sub
@@ -174,7 +174,7 @@ Namespace Grasshopper.Kernel.Undo
       Dim d As GH_IconDisplayMode = obj.IconDisplayMode
       obj.IconDisplayMode = m_display
       obj.Attributes.GetTopLevel.ExpireLayout()
-      obj.Attributes.GetTopLevel.Layout()
+      obj.Attributes.GetTopLevel.PerformLayout()
       m_display = d
     End Sub
     Protected Overrides Sub Object_Redo(ByVal doc As GH_Document, ByVal obj As IGH_DocumentObject)

@@ -1145,5 +1145,19 @@ namespace CurveComponents.Properties {
                 return ((System.Drawing.Bitmap)(obj));
             }
         }
+        
+        internal static System.Drawing.Bitmap Custom_24x24_CurveExtremes {
+            get {
+                object obj = ResourceManager.GetObject("Custom_24x24_CurveExtremes", resourceCulture);
+                return ((System.Drawing.Bitmap)(obj));
+            }
+        }
+        
+        internal static System.Drawing.Bitmap Custom_24x24_Discontinuity {
+            get {
+                object obj = ResourceManager.GetObject("Custom_24x24_Discontinuity", resourceCulture);
+                return ((System.Drawing.Bitmap)(obj));
+            }
+        }
     }
 }

@@ -3,7 +3,6 @@ using Grasshopper.Kernel.Parameters;
 using Grasshopper.Kernel.Types;
 using Grasshopper.Rhinoceros.Annotations;
 using Grasshopper.Rhinoceros.Annotations.Params;
-using IOComponents.Rhinoceros.Properties;
 using Rhino;
 using Rhino.Geometry;
 using System;

@@ -6,7 +6,6 @@ using Grasshopper.Kernel.Parameters;
 using Grasshopper.Kernel.Types;
 using Grasshopper.Rhinoceros.Annotations;
 using Grasshopper.Rhinoceros.Annotations.Params;
-using IOComponents.Parameters;
 using Rhino.Geometry;
 
 namespace IOComponents.Rhinoceros.Annotations

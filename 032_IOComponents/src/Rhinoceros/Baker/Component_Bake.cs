@@ -11,7 +11,6 @@ using Grasshopper.Rhinoceros.Drafting;
 using Grasshopper.Rhinoceros.Model;
 using Grasshopper.Rhinoceros.Params;
 using Grasshopper.Rhinoceros.Render;
-using IOComponents.Rhinoceros.Parsers;
 using Rhino;
 using Rhino.Display;
 using Rhino.DocObjects;

@@ -1,4 +1,6 @@
 using System.Diagnostics;
+using Grasshopper.Kernel;
+using Rhino;
 using Grasshopper.Kernel.Data;
 using Grasshopper.Rhinoceros;
 using Rhino.Display;

@@ -6,7 +6,6 @@ using Grasshopper.Kernel.Special;
 using Grasshopper.Kernel.Types;
 using Grasshopper.Rhinoceros.Model.Params;
 using Grasshopper.Rhinoceros.Params;
-using IOComponents.Templates;
 
 namespace IOComponents.Rhinoceros.Filtering
 {

@@ -133,7 +133,7 @@ namespace IOComponents.Rhinoceros.Filtering
       // The undo event is recorded before the mode changes, so undo restores the previous mode.
       RecordUndoEvent("Match Text Mode Changed");
       Mode = ContainsTextMode.Contains;
-      this.ExpireSolution(recompute: true);
+      this.ExpireSolution(true);
     }
 
     private void StartsClick(object sender, EventArgs e)
@@ -143,7 +143,7 @@ namespace IOComponents.Rhinoceros.Filtering
 
       RecordUndoEvent("Match Text Mode Changed");
       Mode = ContainsTextMode.StartsWith;
-      this.ExpireSolution(recompute: true);
+      this.ExpireSolution(true);
     }
 
     private void EndsExClick(object sender, EventArgs e)
@@ -153,7 +153,7 @@ namespace IOComponents.Rhinoceros.Filtering
 
       RecordUndoEvent("Match Text Mode Changed");
       Mode = ContainsTextMode.EndsWith;
-      this.ExpireSolution(recompute: true);
+      this.ExpireSolution(true);
     }
 
     /// <summary>

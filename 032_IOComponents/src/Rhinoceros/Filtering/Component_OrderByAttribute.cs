@@ -1,3 +1,5 @@
+using System.Drawing;
+using Grasshopper.Kernel;
 using Grasshopper.Kernel.Data;
 using Grasshopper.Rhinoceros.Params;
 using Grasshopper.Rhinoceros;

@@ -2,7 +2,6 @@ using System;
 using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
 using Rhino.DocObjects;
-using IOComponents.Extensions;
 using IOComponents.Properties;
 using static Grasshopper.Rhinoceros.Drafting.Params;
 using static Grasshopper.Rhinoceros.Drafting.ObjectSectionStyle;

@@ -2,7 +2,6 @@ using System;
 using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
 using Rhino.DocObjects;
-using IOComponents.Extensions;
 using static Grasshopper.Rhinoceros.Display.Params;
 using Grasshopper.Rhinoceros.Display;
 

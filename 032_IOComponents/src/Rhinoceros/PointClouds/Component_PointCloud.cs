@@ -474,5 +474,17 @@ namespace IOComponents.Rhinoceros.PointClouds
             }
         }
         #endregion
+
+        /// <summary>
+        /// The largest count among the given lists, or null when none is given.
+        /// </summary>
+        static int? MaxCount(params System.Collections.ICollection[] lists)
+        {
+            int? max = null;
+            foreach (var list in lists)
+                if (list != null)
+                    max = Math.Max(max ?? 0, list.Count);
+            return max;
+        }
     }
 }

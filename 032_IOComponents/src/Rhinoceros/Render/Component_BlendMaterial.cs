@@ -39,7 +39,7 @@ namespace IOComponents.Rhinoceros.Render
             nickname: "Blend Material",
             description: "Blend Material",
             category: ModuleOptions.ComponentsCategory,
-            subcategory: ModuleOptions.MaterialsSubcategory)
+            subCategory: ModuleOptions.MaterialsSubcategory)
         { }
 
         protected override ParamDefinition[] Inputs => inputs;

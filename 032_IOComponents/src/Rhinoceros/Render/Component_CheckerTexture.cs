@@ -34,7 +34,7 @@ namespace IOComponents.Rhinoceros.Render
         nickname: "Checker",
         description: "Create a 2D or 3D checker pattern texture",
         category: ModuleOptions.ComponentsCategory,
-        subcategory: ModuleOptions.MaterialsSubcategory
+        subCategory: ModuleOptions.MaterialsSubcategory
       )
     { }
 

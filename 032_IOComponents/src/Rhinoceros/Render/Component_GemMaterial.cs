@@ -3,8 +3,6 @@ using Grasshopper.Kernel.Parameters;
 using Grasshopper.Kernel.Types;
 using Grasshopper.Rhinoceros.Render;
 using Grasshopper.Rhinoceros.Render.Params;
-using IOComponents.Data.Rhinoceros;
-using IOComponents.Editors.Rhinoceros;
 using IOComponents.Properties;
 using Rhino;
 using Rhino.Render;

@@ -3,8 +3,6 @@ using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
 using Grasshopper.Rhinoceros.Render;
 using Grasshopper.Rhinoceros.Render.Params;
-using IOComponents.Rhinoceros.Infrastructure;
-using IOComponents.Rhinoceros.StatusState;
 
 namespace IOComponents.Rhinoceros.Render
 {

@@ -3,7 +3,6 @@
 namespace IOComponents.Rhinoceros.Render;
 
 using System;
-using ComponentFactory;
 using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
 using Grasshopper.Rhinoceros.Render;

@@ -5,7 +5,6 @@ using Grasshopper.Kernel.Parameters;
 using Grasshopper.Kernel.Types;
 using Grasshopper.Rhinoceros.Render;
 using Grasshopper.Rhinoceros.Render.Params;
-using IOComponents.Entities;
 using IOComponents.Properties;
 using Rhino.Display;
 

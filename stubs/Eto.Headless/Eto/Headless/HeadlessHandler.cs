@@ -60,6 +60,10 @@ namespace Eto.Headless
     /// <summary>Sets a value as the platform would, raising the widget's On<Name>Changed when it changes.</summary>
     public void Set(string name, object value)
     {
+      // As native lists do, an index past a list's items selects nothing.
+      if (name == "SelectedIndex" && value is int index && Widget is Eto.Forms.ListControl list
+          && (index < -1 || index >= System.Linq.Enumerable.Count(list.DataStore ?? new object[0])))
+        value = -1;
       object old;
       bool had;
       lock (_values)

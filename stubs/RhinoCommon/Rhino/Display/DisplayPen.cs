@@ -30,6 +30,7 @@ namespace Rhino.Display
     {
       m_taper = new[] { new Geometry.Point2d(0, startThickness), taperPoint, new Geometry.Point2d(1, endThickness) };
     }
+    public void SetTaper(float startThickness, float endThickness, Geometry.Point2f taperPoint) { SetTaper(startThickness, new Geometry.Point2d(taperPoint.X, taperPoint.Y), endThickness); }
     public Geometry.Point2d[] TaperPoints => m_taper == null ? new Geometry.Point2d[0] : (Geometry.Point2d[])m_taper.Clone();
     public DocObjects.CoordinateSystem PatternLengthSpace { get; set; } = DocObjects.CoordinateSystem.Screen;
     public float[] PatternAsArray => (float[])m_pattern.Clone();

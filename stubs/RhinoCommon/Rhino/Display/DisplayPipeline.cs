@@ -15,7 +15,7 @@ namespace Rhino.Display
     public bool IsShadowPrepass => false;
     public bool IsDynamicDisplay => false;
     public bool IsOpenGL => false;
-    public double DpiScale => 1.0;
+    public float DpiScale => 1.0f;
     public System.Drawing.Rectangle ClipBounds => System.Drawing.Rectangle.Empty;
 
     public void DrawPoint(params object[] args) { }

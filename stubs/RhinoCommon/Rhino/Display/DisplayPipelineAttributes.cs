@@ -5,6 +5,9 @@ namespace Rhino.Display
 {
   public class DisplayPipelineAttributes
   {
+    /// <summary>What a pipeline draws for: the screen, a capture, a print and so on.</summary>
+    public enum ContextsForDraw { Unset = 0, Screen = 1, ViewCapture = 2, Print = 3, Preview = 4, UIPreview = 5 }
+    public ContextsForDraw ContextForDraw { get; set; } = ContextsForDraw.Screen;
     public Color ObjectColor { get; set; } = Color.Black;
     public string EnglishName { get; set; } = "Wireframe";
     public string LocalName => EnglishName;

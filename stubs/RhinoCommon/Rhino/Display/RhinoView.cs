@@ -9,7 +9,11 @@ namespace Rhino.Display
     {
       Document = doc;
       MainViewport = new RhinoViewport(this, name);
+      RuntimeSerialNumber = ++s_next_serial;
     }
+    static uint s_next_serial;
+    /// <summary>The view's number for this session (never 0).</summary>
+    public uint RuntimeSerialNumber { get; }
     public RhinoDoc Document { get; }
     public RhinoViewport MainViewport { get; }
     public RhinoViewport ActiveViewport => MainViewport;
@@ -23,6 +27,8 @@ namespace Rhino.Display
     public void ShowToast(string message) { RhinoApp.WriteLine(message); }
     /// <summary>Closes the view: it leaves its document's view table.</summary>
     public bool Close() { return Document != null && Document.Views.Remove(this); }
+    /// <summary>Whether views redraw; they draw nothing here, the switch is only kept.</summary>
+    public static bool EnableDrawing { get; set; } = true;
     public static event EventHandler<ViewEventArgs> Create;
     public static event EventHandler<ViewEventArgs> Destroy;
     public static event EventHandler<ViewEventArgs> SetActive;

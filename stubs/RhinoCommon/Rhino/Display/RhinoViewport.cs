@@ -4,8 +4,10 @@ using Rhino.Geometry;
 
 namespace Rhino.Display
 {
-  public class RhinoViewport
+  public class RhinoViewport : IDisposable
   {
+    /// <summary>A viewport holds nothing to release.</summary>
+    public void Dispose() { }
     Plane m_cplane = Plane.WorldXY;
     internal RhinoViewport(RhinoView parent, string name)
     {
@@ -39,6 +41,10 @@ namespace Rhino.Display
     public string Name { get; set; }
     public bool IsParallelProjection { get; set; }
     public bool IsPerspectiveProjection => !IsParallelProjection;
+    /// <summary>True when the camera has a location and a direction.</summary>
+    public bool IsValidCamera => CameraLocation.IsValid && CameraDirection.IsValid && !CameraDirection.IsZero;
+    /// <summary>True when the view frustum has a size.</summary>
+    public bool IsValidFrustum => Size.Width > 0 && Size.Height > 0;
     public bool IsPlanView => IsParallelProjection;
     public Point3d CameraLocation { get; set; }
     public Vector3d CameraDirection { get; set; }

@@ -7,8 +7,10 @@ using Rhino.Geometry;
 
 namespace Rhino.Display
 {
-  public class ViewCaptureSettings
+  public class ViewCaptureSettings : IDisposable
   {
+    /// <summary>The settings hold nothing to release.</summary>
+    public void Dispose() { }
     RhinoViewport m_viewport;
     bool m_scale_to_fit;
 

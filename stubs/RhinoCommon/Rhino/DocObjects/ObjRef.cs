@@ -12,6 +12,8 @@ namespace Rhino.DocObjects
 
     public ObjRef(RhinoObject rhinoObject) { m_object = rhinoObject; m_id = rhinoObject?.Id ?? Guid.Empty; m_doc = rhinoObject?.Document; }
     public ObjRef(Guid id) : this(RhinoDoc.ActiveDoc, id) { }
+    /// <summary>A copy of another reference.</summary>
+    public ObjRef(ObjRef other) { m_doc = other.m_doc; m_id = other.m_id; m_object = other.m_object; m_component = other.m_component; m_piece = other.m_piece; }
     public ObjRef(RhinoDoc doc, Guid id) { m_doc = doc; m_id = id; m_object = doc?.Objects.FindId(id); }
     /// <summary>A reference to a component (an edge, a face...) of the object.</summary>
     public ObjRef(RhinoDoc doc, Guid id, ComponentIndex componentIndex) : this(doc, id)

@@ -5,6 +5,10 @@ namespace Rhino.DocObjects
   {
     PlotWeightFromLayer = 0,
     PlotWeightFromObject = 1,
-    PlotWeightFromParent = 3
+    PlotWeightFromParent = 3,
+    /// <summary>Later names of the same sources.</summary>
+    ByLayer = PlotWeightFromLayer,
+    ByObject = PlotWeightFromObject,
+    ByParent = PlotWeightFromParent
   }
 }

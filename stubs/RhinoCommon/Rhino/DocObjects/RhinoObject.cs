@@ -26,6 +26,8 @@ namespace Rhino.DocObjects
       else if (geometry is Brep) obj = new BrepObject();
       else if (geometry is TextDot) obj = new TextDotObject();
       else if (geometry is TextEntity) obj = new TextObject();
+      else if (geometry is Leader) obj = new LeaderObject();
+      else if (geometry is Hatch) obj = new HatchObject();
       else if (geometry is Mesh) obj = new MeshObject();
       else if (geometry is InstanceReferenceGeometry) obj = new InstanceObject();
       else if (geometry is SubD) obj = new SubDObject();

@@ -6,6 +6,11 @@ namespace Rhino.DocObjects
     None = 0,
     TextDotFromName = 1,
     TextFromName = 2,
-    Above = 3
+    Above = 3,
+    /// <summary>Later names: a dot (the text is also added), text only.</summary>
+    Dot = TextDotFromName,
+    Text = TextFromName,
+    TextIsAlsoAdded = TextDotFromName,
+    TextIsNotAdded = TextFromName
   }
 }

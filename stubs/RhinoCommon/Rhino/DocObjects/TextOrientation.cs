@@ -4,6 +4,8 @@ namespace Rhino.DocObjects
   public enum TextOrientation
   {
     InPlane = 0,
-    InView = 1
+    InView = 1,
+    /// <summary>The later name of InView.</summary>
+    ViewOrient = InView
   }
 }

@@ -55,11 +55,11 @@ namespace Rhino.Geometry
     public Interval AngleDomain { get { return m_angle; } set { m_angle = value; } }
     public double Angle { get { return m_angle.Length; } set { m_angle = new Interval(m_angle.T0, m_angle.T0 + value); } }
     public double AngleDegrees { get { return RhinoMath.ToDegrees(Angle); } set { Angle = RhinoMath.ToRadians(value); } }
-    public double StartAngle => m_angle.T0;
+    public double StartAngle { get { return m_angle.T0; } set { m_angle = new Interval(value, m_angle.T1); } }
     /// <summary>Keeps the part of the arc over the angle interval (radians); false when the interval is empty.</summary>
     public bool Trim(Interval domain) { if (domain.Length == 0 || !domain.IsValid) return false; m_angle = domain; return true; }
-    public double StartAngleDegrees => RhinoMath.ToDegrees(m_angle.T0);
-    public double EndAngleDegrees => RhinoMath.ToDegrees(m_angle.T1);
+    public double StartAngleDegrees { get { return RhinoMath.ToDegrees(m_angle.T0); } set { StartAngle = RhinoMath.ToRadians(value); } }
+    public double EndAngleDegrees { get { return RhinoMath.ToDegrees(m_angle.T1); } set { EndAngle = RhinoMath.ToRadians(value); } }
     public static Arc Unset => new Arc(Plane.Unset, RhinoMath.UnsetValue, RhinoMath.UnsetValue);
     /// <summary>The angle parameter of the arc point closest to the test point.</summary>
     public double ClosestParameter(Point3d testPoint)
@@ -73,7 +73,7 @@ namespace Rhino.Geometry
       return PointAt(lo).DistanceTo(testPoint) <= PointAt(hi).DistanceTo(testPoint) ? lo : hi;
     }
     public Point3d ClosestPoint(Point3d testPoint) { return PointAt(ClosestParameter(testPoint)); }
-    public double EndAngle => m_angle.T1;
+    public double EndAngle { get { return m_angle.T1; } set { m_angle = new Interval(m_angle.T0, value); } }
     public double Length => Math.Abs(Angle * m_radius);
     public bool IsValid => m_plane.IsValid && m_radius > 0 && m_angle.Length != 0;
     public bool IsCircle => Math.Abs(Math.Abs(Angle) - 2 * Math.PI) <= RhinoMath.ZeroTolerance;

@@ -16,22 +16,40 @@ namespace Rhino.Geometry
     public Vector3d CentroidError => Vector3d.Zero;
     public void Dispose() { }
 
+    /// <summary>The second moments (integrals of x², y², z² over the area) about the world origin.</summary>
+    Vector3d m_originSecond;
+    static Vector3d TriangleSecond(Point3d a, Point3d b, Point3d c, double area)
+    {
+      Point3d s = new Point3d(a.X + b.X + c.X, a.Y + b.Y + c.Y, a.Z + b.Z + c.Z);
+      return new Vector3d(a.X * a.X + b.X * b.X + c.X * c.X + s.X * s.X, a.Y * a.Y + b.Y * b.Y + c.Y * c.Y + s.Y * s.Y, a.Z * a.Z + b.Z * b.Z + c.Z * c.Z + s.Z * s.Z) * (area / 12.0);
+    }
+    /// <summary>Second moments about the centroid (parallel axis theorem).</summary>
+    public Vector3d CentroidCoordinatesSecondMoments => new Vector3d(m_originSecond.X - Area * Centroid.X * Centroid.X, m_originSecond.Y - Area * Centroid.Y * Centroid.Y, m_originSecond.Z - Area * Centroid.Z * Centroid.Z);
+    public Vector3d CentroidCoordinatesSecondMomentsError => Vector3d.Zero;
+    /// <summary>Moments of inertia about the axes through the centroid.</summary>
+    public Vector3d CentroidCoordinatesMomentsOfInertia { get { var m = CentroidCoordinatesSecondMoments; return new Vector3d(m.Y + m.Z, m.Z + m.X, m.X + m.Y); } }
+    public Vector3d CentroidCoordinatesMomentsOfInertiaError => Vector3d.Zero;
+    public Vector3d CentroidCoordinatesRadiiOfGyration { get { var i = CentroidCoordinatesMomentsOfInertia; return new Vector3d(Math.Sqrt(Math.Max(0, i.X) / Area), Math.Sqrt(Math.Max(0, i.Y) / Area), Math.Sqrt(Math.Max(0, i.Z) / Area)); } }
+
     /// <summary>Area and centroid of triangles; the area is the sum of the triangles' areas.</summary>
     static AreaMassProperties FromTriangles(IEnumerable<(Point3d a, Point3d b, Point3d c)> triangles)
     {
       double total = 0, x = 0, y = 0, z = 0;
+      Vector3d second = Vector3d.Zero;
       foreach (var t in triangles)
       {
         double ar = 0.5 * Vector3d.CrossProduct(t.b - t.a, t.c - t.a).Length;
         total += ar;
         x += ar * (t.a.X + t.b.X + t.c.X) / 3; y += ar * (t.a.Y + t.b.Y + t.c.Y) / 3; z += ar * (t.a.Z + t.b.Z + t.c.Z) / 3;
+        second += TriangleSecond(t.a, t.b, t.c, ar);
       }
       if (total <= 0) return null;
-      return new AreaMassProperties(total, new Point3d(x / total, y / total, z / total));
+      return new AreaMassProperties(total, new Point3d(x / total, y / total, z / total)) { m_originSecond = second };
     }
     static AreaMassProperties FromPolygons(IEnumerable<IList<Point3d>> polygons)
     {
       double total = 0, x = 0, y = 0, z = 0;
+      Vector3d second = Vector3d.Zero;
       foreach (var pts in polygons)
       {
         var n = Brep.PolygonNormal(pts);
@@ -42,10 +60,11 @@ namespace Rhino.Geometry
           double ar = 0.5 * (Vector3d.CrossProduct(b - a, c - a) * n);
           total += ar;
           x += ar * (a.X + b.X + c.X) / 3; y += ar * (a.Y + b.Y + c.Y) / 3; z += ar * (a.Z + b.Z + c.Z) / 3;
+          second += TriangleSecond(a, b, c, ar);
         }
       }
       if (total <= 0) return null;
-      return new AreaMassProperties(total, new Point3d(x / total, y / total, z / total));
+      return new AreaMassProperties(total, new Point3d(x / total, y / total, z / total)) { m_originSecond = second };
     }
 
     public static AreaMassProperties Compute(Curve closedPlanarCurve) { return Compute(closedPlanarCurve, RhinoMath.ZeroTolerance); }
@@ -87,7 +106,10 @@ namespace Rhino.Geometry
       double x = outer.Sum(m => m.Area * m.Centroid.X) - inner.Sum(m => m.Area * m.Centroid.X);
       double y = outer.Sum(m => m.Area * m.Centroid.Y) - inner.Sum(m => m.Area * m.Centroid.Y);
       double z = outer.Sum(m => m.Area * m.Centroid.Z) - inner.Sum(m => m.Area * m.Centroid.Z);
-      return new AreaMassProperties(area, new Point3d(x / area, y / area, z / area));
+      var second = new Vector3d(0, 0, 0);
+      foreach (var m in outer) second += m.m_originSecond;
+      foreach (var m in inner) second -= m.m_originSecond;
+      return new AreaMassProperties(area, new Point3d(x / area, y / area, z / area)) { m_originSecond = second };
     }
   }
 }

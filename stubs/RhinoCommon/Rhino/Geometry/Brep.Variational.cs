@@ -40,7 +40,7 @@ namespace Rhino.Geometry
       public int MaxRefinements { get; set; }
       public RhinoVariationalDomain Domain { get; set; } = RhinoVariationalDomain.Untrimmed;
       public double UVRotation { get; set; }
-      public NurbsSurface InitialSurface { get; set; }
+      public Surface InitialSurface { get; set; }
       public bool PreserveEdges { get; set; }
     }
 
@@ -98,6 +98,13 @@ namespace Rhino.Geometry
     public static bool SupportsMatchedParameterization(IList<CurveConstraint> constraints, double tolerance)
     {
       return constraints != null && constraints.Count == 4 && constraints.All(c => c.Curve != null && !c.Curve.IsClosed);
+    }
+
+    /// <summary>Fills the boundary loop (no document, no progress report).</summary>
+    public static Brep CreateVariationalPatch(IEnumerable<CurveConstraint> constraints, IEnumerable<CurveConstraint> internalConstraints, IEnumerable<PointConstraint> pointConstraints,
+      VariationalPatchSettings settings, bool multiThreading, CancellationToken cancel, out VariationalPatchResult result)
+    {
+      return CreateVariationalPatch(null, constraints?.ToList(), internalConstraints?.ToList(), pointConstraints?.ToList(), settings, multiThreading, cancel, null, out result);
     }
 
     /// <summary>Fills the boundary loop: its chained curves become the four sides of a blended grid of quads.</summary>

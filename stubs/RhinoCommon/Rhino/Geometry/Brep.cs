@@ -125,6 +125,50 @@ namespace Rhino.Geometry
       return result.Count == 0 ? null : result.ToArray();
     }
     public static Brep[] CreatePlanarBreps(Curve inputLoop, double tolerance) { return CreatePlanarBreps(new[] { inputLoop }, tolerance); }
+    /// <summary>At the active document's absolute tolerance.</summary>
+    public static Brep[] CreatePlanarBreps(IEnumerable<Curve> inputLoops) { return CreatePlanarBreps(inputLoops, RhinoDoc.ActiveDoc?.ModelAbsoluteTolerance ?? 0.001); }
+    /// <summary>The edges: the wireframe of planar faces has no interior iso curves.</summary>
+    public Curve[] GetWireframe(int density) { return EdgeLines().Select(l => (Curve)new LineCurve(l)).ToArray(); }
+    /// <summary>
+    /// A copy with a face on every closed loop of naked edges that is planar within the tolerance;
+    /// null when there is no planar hole.
+    /// </summary>
+    public Brep CapPlanarHoles(double tolerance)
+    {
+      // the naked edges, in the direction their face runs them
+      var naked = new List<(Point3d a, Point3d b)>();
+      foreach (var f in m_faces)
+        for (int i = 0; i < f.Count; i++)
+        {
+          var l = new Line(f[i], f[(i + 1) % f.Count]);
+          if (EdgeUseCount(l) == 1) naked.Add((l.From, l.To));
+        }
+      var caps = new List<List<Point3d>>();
+      while (naked.Count > 0)
+      {
+        var loop = new List<Point3d> { naked[0].a };
+        var end = naked[0].b;
+        naked.RemoveAt(0);
+        while (!end.EpsilonEquals(loop[0], 1e-9))
+        {
+          int next = naked.FindIndex(e => e.a.EpsilonEquals(end, 1e-9));
+          if (next < 0) { loop = null; break; }
+          loop.Add(end);
+          end = naked[next].b;
+          naked.RemoveAt(next);
+        }
+        if (loop == null || loop.Count < 3) continue;
+        var n = PolygonNormal(loop);
+        if (!n.Unitize()) continue;
+        var plane = new Plane(loop[0], n);
+        if (loop.Any(p => Math.Abs(plane.DistanceTo(p)) > Math.Max(tolerance, RhinoMath.SqrtEpsilon))) continue;
+        // the cap runs the loop backwards, so it faces the same way as its neighbours
+        loop.Reverse();
+        caps.Add(loop);
+      }
+      if (caps.Count == 0) return null;
+      return new Brep(m_faces.Concat(caps));
+    }
     public Collections.BrepEdgeList Edges => new Collections.BrepEdgeList(this);
     public Collections.BrepVertexList Vertices => new Collections.BrepVertexList(this);
     /// <summary>One outer loop per face (faces have no holes here).</summary>

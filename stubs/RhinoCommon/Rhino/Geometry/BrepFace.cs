@@ -44,6 +44,35 @@ namespace Rhino.Geometry
     }
     public bool OrientationIsReversed => false;
     public override DocObjects.ObjectType ObjectType => DocObjects.ObjectType.Surface;
+    /// <summary>The part of the face inside the (u, v) rectangle, as the face of a new brep; null when nothing is left.</summary>
+    public Surface Trim(Interval u, Interval v)
+    {
+      var plane = FacePlane;
+      var poly = Loop.Select(q => { plane.ClosestParameter(q, out double s, out double t); return new Point2d(s, t); }).ToList();
+      // clip against the four sides of the rectangle in turn
+      poly = Clip(poly, p => p.X - u.Min);
+      poly = Clip(poly, p => u.Max - p.X);
+      poly = Clip(poly, p => p.Y - v.Min);
+      poly = Clip(poly, p => v.Max - p.Y);
+      if (poly.Count < 3) return null;
+      return new Brep(new[] { poly.Select(p => plane.PointAt(p.X, p.Y)) }).Faces[0];
+    }
+    static List<Point2d> Clip(List<Point2d> poly, Func<Point2d, double> inside)
+    {
+      var result = new List<Point2d>();
+      for (int i = 0; i < poly.Count; i++)
+      {
+        Point2d a = poly[i], b = poly[(i + 1) % poly.Count];
+        double da = inside(a), db = inside(b);
+        if (da >= 0) result.Add(a);
+        if ((da >= 0) != (db >= 0))
+        {
+          double t = da / (da - db);
+          result.Add(new Point2d(a.X + t * (b.X - a.X), a.Y + t * (b.Y - a.Y)));
+        }
+      }
+      return result;
+    }
 
     public override Interval Domain(int direction)
     {

@@ -9,6 +9,14 @@ namespace Rhino.Geometry
   public class Centermark : Dimension
   {
     public Centermark() { }
+    /// <summary>A centre mark at the point (brought onto the plane) with the radius.</summary>
+    public Centermark(Plane plane, Point3d centerPoint, double radius)
+    {
+      var p = plane;
+      p.Origin = p.ClosestPoint(centerPoint);
+      Plane = p;
+      Radius = radius;
+    }
 
     public override AnnotationType AnnotationType => AnnotationType.CenterMark;
     public double Radius { get; set; }

@@ -67,6 +67,22 @@ namespace Rhino.Geometry
       return len;
     }
     public double GetLength(double fractionalTolerance) { return GetLength(); }
+    /// <summary>The length of the part of the curve over a subdomain, summed over 256 straight steps.</summary>
+    public double GetLength(double fractionalTolerance, Interval subdomain)
+    {
+      const int steps = 256;
+      double length = 0;
+      Point3d prev = PointAt(subdomain.T0);
+      for (int i = 1; i <= steps; i++)
+      {
+        Point3d p = PointAt(subdomain.ParameterAt((double)i / steps));
+        length += prev.DistanceTo(p);
+        prev = p;
+      }
+      return length;
+    }
+    /// <summary>True when the curve is shorter than the tolerance.</summary>
+    public bool IsShort(double tolerance) { return GetLength() < tolerance; }
     public double GetLength(Interval subdomain)
     {
       double len = 0; Point3d prev = Evaluate(subdomain.T0);
@@ -275,6 +291,29 @@ namespace Rhino.Geometry
       for (int j = 0; j <= p; j++) N[span - p + j] = b[j];
       return N;
     }
+    /// <summary>A polyline of the curve within the tolerance and edge lengths (the other limits are not used here).</summary>
+    public PolylineCurve ToPolyline(int mainSegmentCount, int subSegmentCount, double maxAngleRadians, double maxChordLengthRatio, double maxAspectRatio, double tolerance, double minEdgeLength, double maxEdgeLength, bool keepStartPoint)
+    {
+      return ToPolyline(tolerance, maxAngleRadians, minEdgeLength, maxEdgeLength);
+    }
+    /// <summary>The point (index 0) and its derivatives up to count, by finite differences taken on the given side of t.</summary>
+    public Vector3d[] DerivativeAt(double t, int count, CurveEvaluationSide side)
+    {
+      var d = new Vector3d[count + 1];
+      d[0] = new Vector3d(PointAt(t));
+      if (count < 1) return d;
+      var dom = Domain;
+      double h = Math.Max(dom.Length, 1e-9) * 1e-6;
+      bool above = side == CurveEvaluationSide.Above || (side == CurveEvaluationSide.Default && t - h < dom.Min);
+      if (t + h > dom.Max) above = false;
+      if (t - h < dom.Min) above = true;
+      double s = above ? h : -h;
+      Point3d p0 = PointAt(t), p1 = PointAt(t + s), p2 = PointAt(t + 2 * s);
+      d[1] = (p1 - p0) / s;
+      for (int i = 2; i <= count; i++) d[i] = i == 2 ? ((p2 - p1) - (p1 - p0)) / (s * s) : Vector3d.Zero;
+      return d;
+    }
+    public Vector3d[] DerivativeAt(double t, int count) { return DerivativeAt(t, count, CurveEvaluationSide.Default); }
     /// <summary>A polyline through points sampled so that no segment is longer than maximumLength (when above zero).</summary>
     public PolylineCurve ToPolyline(double tolerance, double angleTolerance, double minimumLength, double maximumLength)
     {

@@ -80,6 +80,12 @@ namespace Rhino.Geometry
       lines = result.ToArray();
     }
     /// <summary>The boundary curves (pattern lines need the pattern, which the hatch keeps only by index).</summary>
+    /// <summary>The hatch as a planar face; null when it has holes, which faces here cannot hold.</summary>
+    public Brep ToBrep()
+    {
+      if (m_outer.Count != 1 || m_inner.Count > 0) return null;
+      return Brep.CreatePlanarBreps(m_outer[0], RhinoMath.SqrtEpsilon)?.FirstOrDefault();
+    }
     public GeometryBase[] Explode() { return m_outer.Concat(m_inner).Select(c => (GeometryBase)c.Duplicate()).ToArray(); }
     static bool Inside(Curve loop, Point3d point, Plane plane)
     {

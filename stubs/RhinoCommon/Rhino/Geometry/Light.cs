@@ -31,6 +31,8 @@ namespace Rhino.Geometry
     public double ShadowIntensity { get; set; } = 1.0;
     public double SpotAngleRadians { get; set; } = Math.PI / 4;
     public double SpotExponent { get; set; }
+    public enum Attenuation { Constant = 0, Linear = 1, InverseSquared = 2 }
+    public Attenuation AttenuationType { get; set; } = Attenuation.Constant;
     public double HotSpot { get; set; } = 0.5;
     public Vector3d Length { get; set; }
     public Vector3d Width { get; set; }

@@ -56,6 +56,19 @@ namespace Rhino.Geometry
       return true;
     }
     public BoundingBox BoundingBox => new BoundingBox(new[] { m_from, m_to });
+    /// <summary>Extends the line both ways until it spans the box's corners projected on it (not the shortest such line).</summary>
+    public bool ExtendThroughBox(BoundingBox box) { return ExtendThroughBox(box, 0.0); }
+    public bool ExtendThroughBox(BoundingBox box, double additionalLength)
+    {
+      if (!box.IsValid || !IsValid || Length <= 0) return false;
+      var d = UnitTangent;
+      double min = double.MaxValue, max = double.MinValue;
+      foreach (var c in box.GetCorners()) { double t = (c - m_from) * d; min = Math.Min(min, t); max = Math.Max(max, t); }
+      var from = m_from;
+      m_from = from + d * (min - additionalLength);
+      m_to = from + d * (max + additionalLength);
+      return true;
+    }
     public LineCurve ToNurbsCurve() { return new LineCurve(this); }
     public static bool operator ==(Line a, Line b) { return a.m_from == b.m_from && a.m_to == b.m_to; }
     public static bool operator !=(Line a, Line b) { return !(a == b); }

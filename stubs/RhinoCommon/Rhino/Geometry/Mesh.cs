@@ -7,7 +7,7 @@ using System.Linq;
 namespace Rhino.Geometry
 {
   [Serializable]
-  public class Mesh : GeometryBase
+  public partial class Mesh : GeometryBase
   {
     internal List<Point3d> m_vertices = new List<Point3d>();
     internal List<MeshFace> m_faces = new List<MeshFace>();

@@ -8,7 +8,7 @@ namespace Rhino.Geometry
   [Serializable]
   public class OrdinateDimension : Dimension
   {
-    public enum MeasuredDirection : byte { Unset = 0, Xaxis = 1, Yaxis = 2 }
+    public enum MeasuredDirection : byte { Unset = 0, Xaxis = 1, Yaxis = 2, XAxis = Xaxis, YAxis = Yaxis }
 
     public OrdinateDimension() { }
 

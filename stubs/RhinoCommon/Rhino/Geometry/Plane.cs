@@ -26,6 +26,8 @@ namespace Rhino.Geometry
     }
 
     public Plane(Point3d origin, Point3d xPoint, Point3d yPoint) : this(origin, xPoint - origin, yPoint - origin) { }
+    /// <summary>The plane through three points: at the first, its X axis towards the second.</summary>
+    public static Plane CreateFromPoints(Point3d origin, Point3d xPoint, Point3d yPoint) { return new Plane(origin, xPoint, yPoint); }
 
     public Plane(Plane other) { this = other; }
 

@@ -18,6 +18,8 @@ namespace Rhino.Geometry
     public static Point2d operator +(Point2d a, Vector2d b) { return new Point2d(a.X + b.X, a.Y + b.Y); }
     public static Vector2d operator -(Point2d a, Point2d b) { return new Vector2d(a.X - b.X, a.Y - b.Y); }
     public static Point2d operator *(Point2d p, double t) { return new Point2d(p.X * t, p.Y * t); }
+    public static Point2d operator /(Point2d p, double t) { return new Point2d(p.X / t, p.Y / t); }
+    public double DistanceToSquared(Point2d other) { double dx = X - other.X, dy = Y - other.Y; return dx * dx + dy * dy; }
     public static bool operator ==(Point2d a, Point2d b) { return a.X == b.X && a.Y == b.Y; }
     public static bool operator !=(Point2d a, Point2d b) { return !(a == b); }
     public bool Equals(Point2d other) { return this == other; }

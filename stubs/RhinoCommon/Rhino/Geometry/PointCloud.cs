@@ -102,6 +102,10 @@ namespace Rhino.Geometry
     public Color[] GetColors() { return m_colors.ToArray(); }
     public Point3d PointAt(int index) { return m_points[index]; }
     public int ClosestPoint(Point3d testPoint) { return Rhino.Collections.Point3dList.ClosestIndexInList(m_points, testPoint); }
+    /// <summary>Section curves of the points near a plane: not modelled here (plain failure: null).</summary>
+    public Curve[] CreateSectionCurve(Plane plane, double absoluteTolerance, double maxDistance, double minDistance, bool openCurves, bool createSpline, bool createPolyline, double curveTolerance) { return null; }
+    /// <summary>Contour curves of the points along a line: not modelled here (plain failure: null).</summary>
+    public Curve[] CreateContourCurves(Point3d contourStart, Point3d contourEnd, double interval, double absoluteTolerance, double maxDistance, double minDistance, bool openCurves, bool createSpline, bool createPolyline, double curveTolerance) { return null; }
     public PointCloud GetRandomSubsample(uint numberOfPoints, System.Threading.CancellationToken cancelToken) { return GetRandomSubsample(numberOfPoints, cancelToken, null); }
     public PointCloud GetRandomSubsample(uint numberOfPoints, System.Threading.CancellationToken cancelToken, IProgress<double> progress)
     {

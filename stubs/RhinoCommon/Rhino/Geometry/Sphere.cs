@@ -13,6 +13,37 @@ namespace Rhino.Geometry
     public Sphere(Plane equatorialPlane, double radius) { m_plane = equatorialPlane; m_radius = radius; }
 
     public static Sphere Unset => new Sphere(Plane.Unset, RhinoMath.UnsetValue);
+    /// <summary>The least-squares sphere through the points (x² + y² + z² + Dx + Ey + Fz + G = 0); Unset when they are fewer than four, coplanar or coincident.</summary>
+    public static Sphere FitSphereToPoints(System.Collections.Generic.IEnumerable<Point3d> points)
+    {
+      var a = new double[4, 5];
+      int n = 0;
+      foreach (var p in points)
+      {
+        double[] row = { p.X, p.Y, p.Z, 1.0, -(p.X * p.X + p.Y * p.Y + p.Z * p.Z) };
+        for (int i = 0; i < 4; i++) for (int j = 0; j < 5; j++) a[i, j] += row[i] * row[j];
+        n++;
+      }
+      if (n < 4) return Unset;
+      for (int c = 0; c < 4; c++)
+      {
+        int pivot = c;
+        for (int r = c + 1; r < 4; r++) if (System.Math.Abs(a[r, c]) > System.Math.Abs(a[pivot, c])) pivot = r;
+        if (System.Math.Abs(a[pivot, c]) < 1e-12) return Unset;
+        for (int j = 0; j < 5; j++) { double t = a[c, j]; a[c, j] = a[pivot, j]; a[pivot, j] = t; }
+        for (int r = 0; r < 4; r++)
+        {
+          if (r == c) continue;
+          double f = a[r, c] / a[c, c];
+          for (int j = c; j < 5; j++) a[r, j] -= f * a[c, j];
+        }
+      }
+      double d = a[0, 4] / a[0, 0], e = a[1, 4] / a[1, 1], fz = a[2, 4] / a[2, 2], g = a[3, 4] / a[3, 3];
+      var center = new Point3d(-0.5 * d, -0.5 * e, -0.5 * fz);
+      double r2 = center.X * center.X + center.Y * center.Y + center.Z * center.Z - g;
+      if (!(r2 > 0)) return Unset;
+      return new Sphere(center, System.Math.Sqrt(r2));
+    }
 
     public bool IsValid => m_plane.IsValid && RhinoMath.IsValidDouble(m_radius) && m_radius > 0;
     public Plane EquatorialPlane { get { return m_plane; } set { m_plane = value; } }

@@ -23,6 +23,13 @@ namespace Rhino.Geometry
       if (mesh == null || mesh.Faces.Count == 0) return null;
       return new SubD { m_net = (Mesh)mesh.Duplicate() };
     }
+    /// <summary>A subdivision cylinder whose control net is the cylinder's side (and caps, unless the style is None).</summary>
+    public static SubD CreateFromCylinder(Cylinder cylinder, uint circumferenceFaceCount, uint heightFaceCount, SubDEndCapStyle endCapStyle, SubDEdgeTag endCapEdgeTag, SubDComponentLocation radiusLocation)
+    {
+      bool caps = endCapStyle != SubDEndCapStyle.None && endCapStyle != SubDEndCapStyle.Unset;
+      var mesh = Mesh.CreateFromCylinder(cylinder, (int)heightFaceCount, (int)circumferenceFaceCount, caps, caps, endCapStyle == SubDEndCapStyle.Quads);
+      return mesh == null ? null : CreateFromMesh(mesh);
+    }
     /// <summary>Fitting a subdivision object to a surface is not available: null.</summary>
     public static SubD CreateFromSurface(Surface surface, SubDFromSurfaceMethods method, bool corners) { return null; }
     /// <summary>The limit surface is not evaluated, so there is no brep form: null.</summary>

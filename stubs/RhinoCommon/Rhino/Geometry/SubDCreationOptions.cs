@@ -9,6 +9,8 @@ namespace Rhino.Geometry
     public SubDCreationOptions() { }
     public InteriorCreaseOption InteriorCreaseTest { get; set; } = InteriorCreaseOption.None;
     public ConvexCornerOption ConvexCornerTest { get; set; } = ConvexCornerOption.None;
+    /// <summary>True to make the limit surface pass through the mesh vertices (the control net here is the mesh either way).</summary>
+    public bool InterpolateMeshVertices { get; set; }
     public static SubDCreationOptions Smooth => new SubDCreationOptions();
     public static SubDCreationOptions InteriorCreases => new SubDCreationOptions { InteriorCreaseTest = InteriorCreaseOption.AtMeshCrease };
     public static SubDCreationOptions ConvexCornersAndInteriorCreases => new SubDCreationOptions { InteriorCreaseTest = InteriorCreaseOption.AtMeshCrease, ConvexCornerTest = ConvexCornerOption.AtMeshCorner };

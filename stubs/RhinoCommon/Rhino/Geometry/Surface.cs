@@ -27,6 +27,25 @@ namespace Rhino.Geometry
       n.Unitize();
       return n;
     }
+    /// <summary>The point and, for numberDerivatives 1 or 2, the partial derivatives (Su, Sv; then Suu, Suv, Svv) by central differences.</summary>
+    public bool Evaluate(double u, double v, int numberDerivatives, out Point3d point, out Vector3d[] derivatives)
+    {
+      point = Evaluate(u, v);
+      derivatives = new Vector3d[numberDerivatives <= 0 ? 0 : numberDerivatives == 1 ? 2 : 5];
+      if (numberDerivatives <= 0) return point.IsValid;
+      var du = Domain(0); var dv = Domain(1);
+      double hu = Math.Max(Math.Abs(du.Length) * 1e-4, 1e-10), hv = Math.Max(Math.Abs(dv.Length) * 1e-4, 1e-10);
+      double u0 = Math.Max(du.Min, u - hu), u1 = Math.Min(du.Max, u + hu), v0 = Math.Max(dv.Min, v - hv), v1 = Math.Min(dv.Max, v + hv);
+      derivatives[0] = (Evaluate(u1, v) - Evaluate(u0, v)) / (u1 - u0);
+      derivatives[1] = (Evaluate(u, v1) - Evaluate(u, v0)) / (v1 - v0);
+      if (numberDerivatives >= 2)
+      {
+        derivatives[2] = ((Evaluate(u1, v) - point) + (Evaluate(u0, v) - point)) / ((u1 - u) * (u - u0) > 0 ? (u1 - u) * (u - u0) : hu * hu);
+        derivatives[3] = ((Evaluate(u1, v1) - Evaluate(u1, v0)) - (Evaluate(u0, v1) - Evaluate(u0, v0))) / ((u1 - u0) * (v1 - v0));
+        derivatives[4] = ((Evaluate(u, v1) - point) + (Evaluate(u, v0) - point)) / ((v1 - v) * (v - v0) > 0 ? (v1 - v) * (v - v0) : hv * hv);
+      }
+      return point.IsValid;
+    }
     public bool FrameAt(double u, double v, out Plane frame)
     {
       var du = Domain(0);

@@ -16,19 +16,33 @@ namespace Rhino.Geometry
     public Vector3d CentroidError => Vector3d.Zero;
     public void Dispose() { }
 
+    /// <summary>The second moments (integrals of x², y², z² over the volume) about the world origin.</summary>
+    Vector3d m_originSecond;
+    /// <summary>Second moments about the centroid (parallel axis theorem).</summary>
+    public Vector3d CentroidCoordinatesSecondMoments => new Vector3d(m_originSecond.X - Volume * Centroid.X * Centroid.X, m_originSecond.Y - Volume * Centroid.Y * Centroid.Y, m_originSecond.Z - Volume * Centroid.Z * Centroid.Z);
+    public Vector3d CentroidCoordinatesSecondMomentsError => Vector3d.Zero;
+    /// <summary>Moments of inertia about the axes through the centroid.</summary>
+    public Vector3d CentroidCoordinatesMomentsOfInertia { get { var m = CentroidCoordinatesSecondMoments; return new Vector3d(m.Y + m.Z, m.Z + m.X, m.X + m.Y); } }
+    public Vector3d CentroidCoordinatesMomentsOfInertiaError => Vector3d.Zero;
+    public Vector3d CentroidCoordinatesRadiiOfGyration { get { var i = CentroidCoordinatesMomentsOfInertia; return new Vector3d(Math.Sqrt(Math.Max(0, i.X) / Volume), Math.Sqrt(Math.Max(0, i.Y) / Volume), Math.Sqrt(Math.Max(0, i.Z) / Volume)); } }
+
     static VolumeMassProperties FromTriangles(IEnumerable<(Point3d a, Point3d b, Point3d c)> triangles)
     {
       double v = 0, x = 0, y = 0, z = 0;
+      Vector3d second = Vector3d.Zero;
       foreach (var t in triangles)
       {
         // signed volume of the tetrahedron (origin, a, b, c)
         double tv = (t.a.X * (t.b.Y * t.c.Z - t.b.Z * t.c.Y) - t.a.Y * (t.b.X * t.c.Z - t.b.Z * t.c.X) + t.a.Z * (t.b.X * t.c.Y - t.b.Y * t.c.X)) / 6.0;
         v += tv;
         x += tv * (t.a.X + t.b.X + t.c.X) / 4; y += tv * (t.a.Y + t.b.Y + t.c.Y) / 4; z += tv * (t.a.Z + t.b.Z + t.c.Z) / 4;
+        // the tetrahedron's second moments: (volume / 20) (sum of the squared corners + square of their sum)
+        double sx = t.a.X + t.b.X + t.c.X, sy = t.a.Y + t.b.Y + t.c.Y, sz = t.a.Z + t.b.Z + t.c.Z;
+        second += new Vector3d(t.a.X * t.a.X + t.b.X * t.b.X + t.c.X * t.c.X + sx * sx, t.a.Y * t.a.Y + t.b.Y * t.b.Y + t.c.Y * t.c.Y + sy * sy, t.a.Z * t.a.Z + t.b.Z * t.b.Z + t.c.Z * t.c.Z + sz * sz) * (tv / 20.0);
       }
       if (v == 0) return null;
       var c = new Point3d(x / v, y / v, z / v);
-      return new VolumeMassProperties(Math.Abs(v), c);
+      return new VolumeMassProperties(Math.Abs(v), c) { m_originSecond = v < 0 ? -second : second };
     }
     public static VolumeMassProperties Compute(Mesh mesh)
     {

@@ -11,6 +11,14 @@ namespace Rhino.PlugIns
     protected abstract WriteFileResult WriteFile(string filename, int index, RhinoDoc doc, FileIO.FileWriteOptions options);
 
     /// <summary>Called by the host's document: the first loaded export plug-in offering the extension writes the file.</summary>
+    /// <summary>Whether a loaded export plug-in writes files with the extension.</summary>
+    internal static bool OffersExtension(string extension)
+    {
+      if (string.IsNullOrEmpty(extension)) return false;
+      foreach (var plugin in Loaded.OfType<FileExportPlugIn>().ToList())
+        if (plugin.AddFileTypes(new FileIO.FileWriteOptions()).IndexOf(extension) >= 0) return true;
+      return false;
+    }
     internal static bool WriteDocument(RhinoDoc doc, string path, FileIO.FileWriteOptions options)
     {
       var extension = Path.GetExtension(path);

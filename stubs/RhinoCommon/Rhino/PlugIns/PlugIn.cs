@@ -91,6 +91,39 @@ namespace Rhino.PlugIns
     {
       return s_loaded.Find(p => p.Id == pluginId);
     }
+    /// <summary>The file of a loaded plug-in, or null when none has the id.</summary>
+    public static string PathFromId(Guid pluginId)
+    {
+      var p = Find(pluginId);
+      return p == null ? null : p.Assembly.Location;
+    }
+    /// <summary>The id of the loaded plug-in whose file is at the path, or Guid.Empty.</summary>
+    public static Guid IdFromPath(string pluginPath)
+    {
+      if (string.IsNullOrEmpty(pluginPath)) return Guid.Empty;
+      var full = System.IO.Path.GetFullPath(pluginPath);
+      var p = s_loaded.Find(x => string.Equals(System.IO.Path.GetFullPath(x.Assembly.Location), full, StringComparison.OrdinalIgnoreCase));
+      return p == null ? Guid.Empty : p.Id;
+    }
+    /// <summary>
+    /// Whether an add-on assembly can load next to the node editor assembly: every reference it makes
+    /// to that assembly must ask for a version no newer than the one present.
+    /// </summary>
+    public static bool CheckGrasshopperAssemblyCompatibility(string assemblyPath, string grasshopperPath, out string detail)
+    {
+      detail = string.Empty;
+      try
+      {
+        var gh = AssemblyName.GetAssemblyName(grasshopperPath);
+        foreach (var r in Assembly.ReflectionOnlyLoadFrom(assemblyPath).GetReferencedAssemblies())
+        {
+          if (r.Name != gh.Name) continue;
+          if (r.Version > gh.Version) { detail = string.Format("built against {0} {1}, {2} is present", gh.Name, r.Version, gh.Version); return false; }
+        }
+        return true;
+      }
+      catch (Exception ex) { detail = ex.Message; return false; }
+    }
 
     /// <summary>The plug-ins the host has loaded, in load order.</summary>
     internal static IEnumerable<PlugIn> Loaded => s_loaded;

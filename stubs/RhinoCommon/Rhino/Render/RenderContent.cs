@@ -36,6 +36,20 @@ namespace Rhino.Render
     RenderContentStyles m_styles;
     /// <summary>The styles the content shows in its editors.</summary>
     public RenderContentStyles Styles => m_styles;
+    /// <summary>Takes the other content's fields and children, when it is of the same kind.</summary>
+    public bool MatchData(RenderContent oldContent)
+    {
+      if (oldContent == null || oldContent == this || oldContent.Kind != Kind) return false;
+      Fields.CopyFrom(oldContent.Fields);
+      foreach (var kv in oldContent.m_slots)
+      {
+        var s = GetSlot(kv.Key);
+        s.On = kv.Value.On; s.Amount = kv.Value.Amount;
+        if (kv.Value.Child != null) { s.Child = kv.Value.Child.MakeCopy(); s.Child.Parent = this; }
+      }
+      OnFieldChanged(ChangeContexts.Program);
+      return true;
+    }
     protected void ModifyRenderContentStyles(RenderContentStyles stylesToAdd, RenderContentStyles stylesToRemove) { m_styles = (m_styles | stylesToAdd) & ~stylesToRemove; }
 
     /// <summary>A hash of what the content renders: its type, its fields but the ones named (separated by ';') and its children.</summary>
@@ -63,7 +77,8 @@ namespace Rhino.Render
     /// <summary>The document the content belongs to: its owner, the one it was tied to, or its parent's.</summary>
     public RhinoDoc DocumentAssoc { get { return DocumentOwner ?? m_assoc ?? Parent?.DocumentAssoc; } set { m_assoc = value; } }
     public RhinoDoc Document => DocumentAssoc;
-    public bool IsReference { get; internal set; }
+    /// <summary>Whether the content comes from a linked file; this stand-in links no files.</summary>
+    public bool IsReference() { return false; }
     /// <summary>The length unit of the content's document (none for free contents).</summary>
     public LengthUnit ModelUnits => DocumentAssoc?.ModelUnits ?? LengthUnit.None;
     public bool IsHiddenByAutoDelete { get; internal set; }
@@ -272,6 +287,15 @@ namespace Rhino.Render
       if (string.IsNullOrEmpty(xml)) return null;
       try { return FromXml(XElement.Parse(xml)); }
       catch (System.Xml.XmlException) { return null; }
+    }
+    public enum EmbedFilesChoice { NeverEmbed = 0, AlwaysEmbed = 1, AskUser = 2 }
+    /// <summary>Saves the content as XML (the form LoadFromFile reads); files it names are referred to, not embedded.</summary>
+    public bool SaveToFile(string filename, EmbedFilesChoice embedFilesChoice)
+    {
+      if (string.IsNullOrEmpty(filename)) return false;
+      try { System.IO.File.WriteAllText(filename, Xml); return true; }
+      catch (System.IO.IOException) { return false; }
+      catch (UnauthorizedAccessException) { return false; }
     }
     /// <summary>Loads content saved as XML by this program; other file formats are not read.</summary>
     public static RenderContent LoadFromFile(string filename)

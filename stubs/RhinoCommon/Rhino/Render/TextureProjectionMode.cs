@@ -8,6 +8,10 @@ namespace Rhino.Render
     Wcs = 2,
     Emap = 3,
     WcsBox = 4,
-    Screen = 5
+    Screen = 5,
+    /// <summary>Later names of the same modes.</summary>
+    WorldCoordinate = Wcs,
+    EnvironmentMap = Emap,
+    WorldCoordinateBox = WcsBox
   }
 }

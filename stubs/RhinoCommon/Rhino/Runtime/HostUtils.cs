@@ -92,6 +92,31 @@ namespace Rhino.Runtime
       catch (Exception) { }
       return names.ToArray();
     }
+    /// <summary>The paper sizes (forms) a printer offers.</summary>
+    public static string[] GetPrinterFormNames(string printerName)
+    {
+      var names = new System.Collections.Generic.List<string>();
+      try { foreach (System.Drawing.Printing.PaperSize size in new System.Drawing.Printing.PrinterSettings { PrinterName = printerName }.PaperSizes) names.Add(size.PaperName); }
+      catch (Exception) { }
+      return names.ToArray();
+    }
+    /// <summary>The width and height, in millimeters, of a printer's paper size.</summary>
+    public static bool GetPrinterFormSize(string printerName, string formName, out double widthMillimeters, out double heightMillimeters)
+    {
+      widthMillimeters = heightMillimeters = 0;
+      try
+      {
+        foreach (System.Drawing.Printing.PaperSize size in new System.Drawing.Printing.PrinterSettings { PrinterName = printerName }.PaperSizes)
+        {
+          if (size.PaperName != formName) continue;
+          // PaperSize is in hundredths of an inch.
+          widthMillimeters = size.Width * 0.254; heightMillimeters = size.Height * 0.254;
+          return true;
+        }
+      }
+      catch (Exception) { }
+      return false;
+    }
     /// <summary>Adds the new package folders to the search paths, leaving out each package that has a folder there already.
     /// A package folder is .../name/version[/framework].</summary>
     public static void AddSearchPathsWithoutDuplicatePackages(ref System.Collections.Generic.List<string> searchPaths, System.Collections.Generic.IEnumerable<System.IO.DirectoryInfo> newPaths)

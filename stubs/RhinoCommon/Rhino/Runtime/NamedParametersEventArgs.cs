@@ -22,6 +22,7 @@ namespace Rhino.Runtime
     public void Set(string name, System.Drawing.Color value) { m_values[name] = value; }
     public void Set(string name, RhinoDoc value) { m_values[name] = value; }
     public void Set(string name, IntPtr value) { m_values[name] = value; }
+    public void Set(string name, DocObjects.ViewportInfo value) { m_values[name] = value; }
     public void SetWindowHandle(string name, IntPtr value) { m_values[name] = value; }
     public void SetWindowImageHandle(string name, IntPtr value) { m_values[name] = value; }
 
@@ -44,6 +45,7 @@ namespace Rhino.Runtime
     public bool TryGetWindowHandle(string name, out IntPtr value) { return TryGet(name, out value); }
     public bool TryGetStrings(string name, out string[] value) { return TryGet(name, out value); }
     public bool TryGetGuids(string name, out Guid[] value) { return TryGet(name, out value); }
+    public bool TryGetViewport(string name, out DocObjects.ViewportInfo value) { return TryGet(name, out value); }
     public void Dispose() { }
   }
 }

@@ -15,6 +15,8 @@ namespace Rhino.UI
 
     /// <summary>Shows the form as a window owned by the host's main window for the document.</summary>
     public static void Show(this Eto.Forms.Form form, RhinoDoc doc) { form.Show(); }
+    /// <summary>Runs a viewport pick for a dialog's pick button: with no window to hide, the pick runs straight away.</summary>
+    public static void PushPickButton(Eto.Forms.Control control, System.EventHandler<System.EventArgs> pickHandler) { pickHandler?.Invoke(control, System.EventArgs.Empty); }
     /// <summary>Binds the control's text both ways to a value of the source; answers the control.</summary>
     public static TControl BindText<TControl, TSource>(this TControl control, TSource source, System.Func<TSource, string> getValue, System.Action<TSource, string> setValue)
       where TControl : Eto.Forms.TextControl

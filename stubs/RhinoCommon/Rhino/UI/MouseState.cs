@@ -10,5 +10,9 @@ namespace Rhino.UI
     public MouseButton Button { get; }
     public System.Drawing.Point ViewportPoint { get; }
     public Display.RhinoViewport Viewport { get; }
+    /// <summary>The view of the viewport (the active view when the state names no viewport).</summary>
+    public Display.RhinoView View => Viewport?.ParentView ?? RhinoDoc.ActiveDoc?.Views.ActiveView;
+    /// <summary>True when the pointer is over the object the state is handed to.</summary>
+    public bool IsOver { get; set; }
   }
 }

@@ -6,6 +6,8 @@ namespace Rhino.UI
     Show = 0,
     ShowOnDeactivate = 1,
     Hide = 2,
-    HideOnDeactivate = 3
+    HideOnDeactivate = 3,
+    /// <summary>The panel was created and shown for the first time.</summary>
+    Initialized = 4
   }
 }

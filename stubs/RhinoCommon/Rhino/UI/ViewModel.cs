@@ -28,6 +28,9 @@ namespace Rhino.UI
       return true;
     }
 
+    /// <summary>The tolerance view models compare edited numbers with before they raise a change.</summary>
+    protected const double CompareEpsilon = RhinoMath.SqrtEpsilon;
+
     /// <summary>Asked when the dialog showing the view model is to close with OK; false keeps it open.</summary>
     public virtual bool OkToClose(object parent) { return true; }
 

@@ -6,6 +6,9 @@ namespace RMA.OpenNURBS
     public OnMeshParameters() { }
     public double m_grid_amplification = 1.0;
     public double m_tolerance;
+    public double m_min_tolerance;
+    public double m_relative_tolerance;
+    public double m_grid_aspect_ratio;
     public double m_min_edge_length = 0.0001;
     public double m_max_edge_length;
     public double m_refine_angle;

@@ -237,9 +237,6 @@ Namespace Grasshopper.Kernel.Expressions.Functions
       For i As Int32 = 1 To args.Count - 1
         Select Case args(i).Type
           Case GH_VariantType.complex
-          Case GH_VariantType.line
-          Case GH_VariantType.arc
-          Case GH_VariantType.polyline
           ' Points and planes go in as their text form; primitives go in as raw values, so numeric
           ' format specifiers such as {0:F2} apply to them.
           Case GH_VariantType.point, GH_VariantType.plane

@@ -43,9 +43,8 @@ Public Class GH_DefaultHint
             Return True
         End If
         If (TypeOf goo Is GH_Interval) Then
-            ' Interval, vector, plane, line, circle and arc are each built into a new OpenNURBS
-            ' instance from the goo.
-            target = New RMA.OpenNURBS.OnInterval(CType(goo, GH_Interval))
+            ' Interval, vector, plane, line, circle and arc are value types, so each is a copy.
+            target = CType(goo, GH_Interval).Value
             Return True
         End If
         If (TypeOf goo Is GH_Guid) Then
@@ -53,37 +52,33 @@ Public Class GH_DefaultHint
             Return True
         End If
         If (TypeOf goo Is GH_Point) Then
-            Dim pt As RMA.OpenNURBS.IOn3dPoint = CType(goo, GH_Point).Point
-            ' An empty geometry wrapper leaves target unset but still reports success. The curve,
-            ' mesh, surface and brep cases below do the same.
-            If (pt Is Nothing) Then
-                Return True
-            End If
-            target = New RMA.OpenNURBS.On3dPoint(pt)
+            ' The curve, mesh, surface and brep cases below leave target unset for an empty
+            ' geometry wrapper, but still report success.
+            target = CType(goo, GH_Point).Value
             Return True
         End If
         If (TypeOf goo Is GH_Vector) Then
-            target = New RMA.OpenNURBS.On3dVector(CType(goo, GH_Vector))
+            target = CType(goo, GH_Vector).Value
             Return True
         End If
         If (TypeOf goo Is GH_Plane) Then
-            target = New RMA.OpenNURBS.OnPlane(CType(goo, GH_Plane))
+            target = CType(goo, GH_Plane).Value
             Return True
         End If
         If (TypeOf goo Is GH_Line) Then
-            target = New RMA.OpenNURBS.OnLine(CType(goo, GH_Line))
+            target = CType(goo, GH_Line).Value
             Return True
         End If
         If (TypeOf goo Is GH_Circle) Then
-            target = New RMA.OpenNURBS.OnCircle(CType(goo, GH_Circle))
+            target = CType(goo, GH_Circle).Value
             Return True
         End If
         If (TypeOf goo Is GH_Arc) Then
-            target = New RMA.OpenNURBS.OnArc(CType(goo, GH_Arc))
+            target = CType(goo, GH_Arc).Value
             Return True
         End If
         If (TypeOf goo Is GH_Curve) Then
-            Dim crv As RMA.OpenNURBS.IOnCurve = CType(goo, GH_Curve).Curve
+            Dim crv As Rhino.Geometry.Curve = CType(goo, GH_Curve).Value
             If (crv Is Nothing) Then
                 Return True
             End If
@@ -91,7 +86,7 @@ Public Class GH_DefaultHint
             Return True
         End If
         If (TypeOf goo Is GH_Mesh) Then
-            Dim mesh As RMA.OpenNURBS.IOnMesh = CType(goo, GH_Mesh).Mesh
+            Dim mesh As Rhino.Geometry.Mesh = CType(goo, GH_Mesh).Value
             If (mesh Is Nothing) Then
                 Return True
             End If
@@ -100,7 +95,7 @@ Public Class GH_DefaultHint
         End If
         ' Surface goo holds a brep, so the target here is a brep, not a surface.
         If (TypeOf goo Is GH_Surface) Then
-            Dim srf As RMA.OpenNURBS.IOnBrep = CType(goo, GH_Surface).BRep
+            Dim srf As Rhino.Geometry.Brep = CType(goo, GH_Surface).Value
             If (srf Is Nothing) Then
                 Return True
             End If
@@ -108,7 +103,7 @@ Public Class GH_DefaultHint
             Return True
         End If
         If (TypeOf goo Is GH_Brep) Then
-            Dim brp As RMA.OpenNURBS.IOnBrep = CType(goo, GH_Brep).BRep
+            Dim brp As Rhino.Geometry.Brep = CType(goo, GH_Brep).Value
             If (brp Is Nothing) Then
                 Return True
             End If

@@ -61,10 +61,10 @@ Namespace Grasshopper.Kernel.Types.Transforms
 #Region "Methods"
     Public Function ToMatrix() As Rhino.Geometry.Transform Implements ITransform.ToMatrix
       ' Plane equality is exact, so nearly equal frames still take the full path below.
-      If m_source = m_target Then Return Identity
+      If m_source = m_target Then Return Rhino.Geometry.Transform.Identity
 
       If m_source = Plane.WorldXY Then
-        If m_target = Plane.WorldXY Then Return Identity
+        If m_target = Plane.WorldXY Then Return Rhino.Geometry.Transform.Identity
         ' Source is WorldXY, so only the second half of the general case is needed.
         Return ChangeBasis(m_target, Plane.WorldXY)
       End If

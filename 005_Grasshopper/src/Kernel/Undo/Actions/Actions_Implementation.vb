@@ -714,7 +714,7 @@ Namespace Grasshopper.Kernel.Undo.Actions
             If obj.PersistentDataCount = 0 Then Return Nothing
 
             Dim chunk As New GH_LooseChunk("persistent_data")
-            CType(obj.PersistentData, IGH_Structure).Write(chunk)
+            CType(obj.PersistentData, GH_IO.GH_ISerializable).Write(chunk)
             Return chunk.Serialize_Binary
 
         End Function
@@ -731,7 +731,7 @@ Namespace Grasshopper.Kernel.Undo.Actions
             If Me.m_data IsNot Nothing Then
                 Dim chunk As New GH_LooseChunk("persistent_data")
                 chunk.Deserialize_Binary(m_data)
-                CType(par.PersistentData, IGH_Structure).Read(chunk)
+                CType(par.PersistentData, GH_IO.GH_ISerializable).Read(chunk)
             End If
 
             par.ExpireSolution(False)

@@ -15,6 +15,8 @@ namespace Rhino.DocObjects.Tables
     }
     public override ModelComponentType ComponentType => ModelComponentType.LinePattern;
     public string ContinuousLinetypeName => "Continuous";
+    /// <summary>The model space scale of all linetypes.</summary>
+    public double LinetypeScale { get; set; } = 1.0;
     public int CurrentLinetypeIndex { get; set; } = -1;
     public Linetype CurrentLinetype => CurrentLinetypeIndex < 0 ? Linetype.Continuous : FindIndex(CurrentLinetypeIndex);
     public bool SetCurrentLinetypeIndex(int index, bool quiet)

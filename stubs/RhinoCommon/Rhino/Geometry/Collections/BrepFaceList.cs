@@ -10,6 +10,8 @@ namespace Rhino.Geometry.Collections
     internal BrepFaceList(Brep brep) { m_brep = brep; }
     public int Count => m_brep.m_faces.Count;
     public BrepFace this[int index] => new BrepFace(m_brep, index);
+    /// <summary>Faces are planar polygons here, which have no kinks: nothing to split.</summary>
+    public bool SplitKinkyFaces() { return true; }
     public IEnumerator<BrepFace> GetEnumerator() { for (int i = 0; i < Count; i++) yield return this[i]; }
     IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
   }

@@ -13,6 +13,15 @@ namespace Rhino.Geometry.Collections
     public bool SetPoint(int u, int v, Point3d point) { return m_surface.SetControlPoint(u, v, point, m_surface.GetWeight(u, v)); }
     public bool SetPoint(int u, int v, Point3d point, double weight) { return m_surface.SetControlPoint(u, v, point, weight); }
     public double GetWeight(int u, int v) { return m_surface.GetWeight(u, v); }
+    /// <summary>The Greville parameters of a control point: in each direction the average of the degree knots that follow its index.</summary>
+    public Point2d GetGrevillePoint(int u, int v) { return new Point2d(Greville(m_surface.m_knots_u, m_surface.DegreeU, u), Greville(m_surface.m_knots_v, m_surface.DegreeV, v)); }
+    static double Greville(double[] knots, int degree, int index)
+    {
+      if (degree < 1) return knots[System.Math.Min(index, knots.Length - 1)];
+      double sum = 0;
+      for (int k = index; k < index + degree; k++) sum += knots[k];
+      return sum / degree;
+    }
     public bool SetWeight(int u, int v, double weight) { return m_surface.SetControlPoint(u, v, m_surface.GetControlPoint(u, v), weight); }
   }
 }

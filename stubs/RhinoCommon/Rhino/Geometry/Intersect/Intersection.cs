@@ -1,5 +1,6 @@
 // Stand-in for the host's intersection functions: lines with planes, lines and boxes.
 using System;
+using System.Collections.Generic;
 using System.Linq;
 
 namespace Rhino.Geometry.Intersect
@@ -7,6 +8,57 @@ namespace Rhino.Geometry.Intersect
   public static class Intersection
   {
     /// <summary>The parameter on the (infinite) line where it meets the plane; false when parallel.</summary>
+    /// <summary>
+    /// The points where the polyline passes through the mesh's triangles (quads as two), in order
+    /// along the polyline, with the index of the face each lies on.
+    /// </summary>
+    public static Point3d[] MeshPolyline(Mesh mesh, PolylineCurve curve, out int[] faceIds)
+    {
+      var points = new List<Point3d>();
+      var faces = new List<int>();
+      faceIds = new int[0];
+      if (mesh == null || curve == null || !curve.TryGetPolyline(out Polyline pl)) return new Point3d[0];
+      for (int s = 0; s + 1 < pl.Count; s++)
+      {
+        Point3d p0 = pl[s], p1 = pl[s + 1];
+        var hits = new List<(double t, Point3d p, int f)>();
+        for (int fi = 0; fi < mesh.m_faces.Count; fi++)
+        {
+          var f = mesh.m_faces[fi];
+          var corners = f.IsQuad ? new[] { (f.A, f.B, f.C), (f.A, f.C, f.D) } : new[] { (f.A, f.B, f.C) };
+          foreach (var (a, b, c) in corners)
+          {
+            if (SegmentTriangle(p0, p1, mesh.m_vertices[a], mesh.m_vertices[b], mesh.m_vertices[c], out double t))
+            {
+              // a point on the segment's start was already found at the end of the previous one
+              if (s > 0 && t < 1e-12) continue;
+              hits.Add((t, p0 + (p1 - p0) * t, fi));
+              break;
+            }
+          }
+        }
+        foreach (var h in hits.OrderBy(h => h.t)) { points.Add(h.p); faces.Add(h.f); }
+      }
+      faceIds = faces.ToArray();
+      return points.ToArray();
+    }
+    static bool SegmentTriangle(Point3d p0, Point3d p1, Point3d a, Point3d b, Point3d c, out double t)
+    {
+      t = 0;
+      Vector3d dir = p1 - p0, e1 = b - a, e2 = c - a;
+      var h = Vector3d.CrossProduct(dir, e2);
+      double det = e1 * h;
+      if (Math.Abs(det) < 1e-14) return false;
+      double inv = 1.0 / det;
+      var s = p0 - a;
+      double u = inv * (s * h);
+      if (u < -1e-12 || u > 1 + 1e-12) return false;
+      var q = Vector3d.CrossProduct(s, e1);
+      double v = inv * (dir * q);
+      if (v < -1e-12 || u + v > 1 + 1e-12) return false;
+      t = inv * (e2 * q);
+      return t >= -1e-12 && t <= 1 + 1e-12;
+    }
     public static bool LinePlane(Line line, Plane plane, out double lineParameter)
     {
       lineParameter = 0;

@@ -60,7 +60,10 @@ namespace Rhino.Input.Custom
       if (obj == null || obj.IsDeleted) return false;
       if (obj.IsLocked && !LockedObjectSelect) return false;
       if (obj.IsHidden) return false;
-      if (GeometryFilter != ObjectType.AnyObject && GeometryFilter != ObjectType.None && (obj.ObjectType & GeometryFilter) == 0) return false;
+      // A single-face brep counts as a surface, as the host picks it.
+      var type = obj.ObjectType;
+      if (obj.Geometry is Brep b && b.Faces.Count == 1) type |= ObjectType.Surface;
+      if (GeometryFilter != ObjectType.AnyObject && GeometryFilter != ObjectType.None && (type & GeometryFilter) == 0) return false;
       if (!AttributeFilterPasses(obj.Geometry)) return false;
       return CustomGeometryFilter(obj, obj.Geometry, ComponentIndex.Unset);
     }

@@ -8,6 +8,8 @@ namespace Rhino.Input.Custom
       CurrentValue = initialValue; OffValue = offValue; OnValue = onValue;
     }
     public bool CurrentValue { get; set; }
+    /// <summary>The value holds nothing to release.</summary>
+    public void Dispose() { }
     internal string OffValue { get; }
     internal string OnValue { get; }
     internal string Text => CurrentValue ? OnValue : OffValue;

@@ -9,6 +9,8 @@ namespace Rhino.UI.Controls
     public NumericUpDownWithUnitParsing() : this(false) { }
     public NumericUpDownWithUnitParsing(bool snapForSizingMode = false, bool useKeyDown = false) { MinValue = double.MinValue; MaxValue = double.MaxValue; }
     public bool ShowStepper { get; set; } = true;
+    /// <summary>True when Enter in the box commits the value rather than going to the dialog's default button.</summary>
+    public bool WantReturn { get; set; }
     public NumericUpDownWithUnitParsingUpdateMode ValueUpdateMode { get; set; } = NumericUpDownWithUnitParsingUpdateMode.OnValid;
     public bool IsValid => !double.IsNaN(Value);
     public UnitSystem UnitSystem { get; set; } = UnitSystem.None;

@@ -26,7 +26,18 @@ namespace Rhino.UI.Controls
       if (m_value1.HasValue) Value1 = m_value1;
       if (m_value2.HasValue) Value2 = m_value2;
     }
-    double Clamp(double v) { return Math.Max(m_min, Math.Min(m_max, v)); }
+    double Clamp(double v)
+    {
+      if (AllowValuesToCrossRange)
+        return Math.Max(AllowValuesToCrossMinRange ? double.MinValue : m_min, Math.Min(AllowValuesToCrossMaxRange ? double.MaxValue : m_max, v));
+      return Math.Max(m_min, Math.Min(m_max, v));
+    }
+    /// <summary>Two thumbs (Value1 and Value2) rather than one.</summary>
+    public bool MultipleValues { get; set; }
+    /// <summary>With this on, the two flags below say which end a value may pass.</summary>
+    public bool AllowValuesToCrossRange { get; set; }
+    public bool AllowValuesToCrossMaxRange { get; set; }
+    public bool AllowValuesToCrossMinRange { get; set; }
     public double? Value1
     {
       get { return m_value1; }

@@ -21,6 +21,9 @@ namespace Rhino.UI.Forms
       m_help.Click += (s, e) => HelpButtonClick?.Invoke(this, EventArgs.Empty);
       DefaultButton = m_ok;
       AbortButton = m_cancel;
+      // The buttons belong to the dialog, so bindings on them see its data context.
+      PositiveButtons.Add(m_ok);
+      NegativeButtons.Add(m_cancel);
     }
     /// <summary>Which of the dialog's buttons show.</summary>
     [Flags]

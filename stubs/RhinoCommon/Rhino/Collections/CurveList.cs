@@ -1,0 +1,12 @@
+// Stand-in for the host's list of curves.
+using System.Collections.Generic;
+using Rhino.Geometry;
+
+namespace Rhino.Collections
+{
+  public class CurveList : RhinoList<Curve>
+  {
+    public CurveList() { }
+    public CurveList(IEnumerable<Curve> collection) : base(collection) { }
+  }
+}

@@ -1,0 +1,12 @@
+// Stand-in for the host's Navisworks export options.
+using Rhino.Collections;
+
+namespace Rhino.FileIO
+{
+  public class FileNwdWriteOptions
+  {
+    public NavisWorksVersion Version { get; set; } = NavisWorksVersion.v2;
+
+    public ArchivableDictionary ToDictionary() { return WriteOptionsDictionary.From(this); }
+  }
+}
