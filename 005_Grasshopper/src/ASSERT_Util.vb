@@ -38,7 +38,7 @@ Public Module ASSERT_Util
     End If
 
     'Log the message as an error
-    EH_LogServer.AddMessage(message, EH_RuntimeMessageType.Error, Nothing)
+    GH_LogServer.AddMessage(message, GH_RuntimeMessageType.Error, Nothing)
 
     Dim st As New StackTrace(True)
     ' With no stack frames the error is still logged, but no dialog is shown.
@@ -46,7 +46,7 @@ Public Module ASSERT_Util
 
     ' Frames up to and including ASSERT itself are skipped, so the listing starts at the caller.
     Dim reached_this_code As Boolean = False
-    Dim fDialog As New EH_ASSERT_DIALOG()
+    Dim fDialog As New GH_ASSERT_DIALOG()
     fDialog.Message = message
     fDialog.GUID = assert_id
     For n As Integer = 0 To st.FrameCount - 1
@@ -96,7 +96,7 @@ Public Module ASSERT_Util
     Next
 
     'Show the dialog
-    EH_WindowsFormUtil.CenterFormOnScreen(fDialog, True)
+    GH_WindowsFormUtil.CenterFormOnScreen(fDialog, True)
 
     fDialog.ShowDialog()
     ' An empty id is never recorded, so it cannot be muted.

@@ -1,6 +1,8 @@
 Imports Eto.Drawing
 Imports Eto.Forms
+#If ETO_WPF Then
 Imports Eto.Wpf
+#End If
 
 Imports sd = System.Drawing
 
@@ -17,7 +19,11 @@ Public Module EtoExtensions
     ' is replaced by the Eto wrapper. control must not be Nothing.
     Dim etoControl = TryCast(control.Tag, Control)
     If etoControl Is Nothing Then
+#If ETO_WPF Then
       etoControl = Eto.Wpf.WinFormsHelpers.ToEto(control)
+#Else
+      etoControl = New NativeControlHost(control)
+#End If
       control.Tag = etoControl
     End If
     Return etoControl
@@ -31,7 +37,12 @@ Public Module EtoExtensions
   <Runtime.CompilerServices.Extension()>
   Public Function ToEto(control As System.Windows.Forms.Form) As Eto.Forms.Window
     If control Is Nothing Then Return Nothing
+#If ETO_WPF Then
     Return Eto.Wpf.WinFormsHelpers.ToEto(control)
+#Else
+    ' Without the WPF platform no Eto window wraps a Windows Forms form; callers then have no owner.
+    Return Nothing
+#End If
   End Function
   ''' <summary>
   ''' Converts an <see cref="Eto.Forms.Window"/> to a class that implements 
@@ -69,12 +80,17 @@ Public Module EtoExtensions
     If control Is Nothing Then Return Nothing
     ' The Eto window is built from the native handle alone. The argument can be a Form or anything
     ' else that exposes a Win32 handle.
+#If ETO_WPF Then
     Return Eto.Wpf.WinFormsHelpers.ToEtoWindow(control.Handle)
+#Else
+    Return Nothing
+#End If
   End Function
 
   ''' <summary>
   ''' Convert eto control to winforms
   ''' </summary>
+#If ETO_WPF Then
   <Runtime.CompilerServices.Extension()>
   Public Function ToSwf(control As Eto.Forms.Control, Optional attach As Boolean = False) As System.Windows.Forms.Control
 
@@ -83,6 +99,7 @@ Public Module EtoExtensions
       .Child = control.ToNative(attach)
       }
   End Function
+#End If
 
 #Region "System.Drawing to Eto"
   ''' <summary>

@@ -44,6 +44,7 @@ Friend Module PlatformHelpers
   End Sub
 
   Private Function TrashItemMac(ByVal item As String) As Boolean
+#If MONOMAC Then
     ' The check covers systems where the file manager lacks this API; there the item is deleted
     ' instead.
     Dim trashItemAtURL As New ObjCRuntime.Selector("trashItemAtURL:resultingItemURL:error:")
@@ -57,6 +58,10 @@ Friend Module PlatformHelpers
     Else
       Return False
     End If
+#Else
+    ' No trash to move the item to without the macOS frameworks; the caller deletes it.
+    Return False
+#End If
   End Function
 End Module
 End Namespace

@@ -54,6 +54,35 @@ internal static class UnsafeNativeMethods
   internal static extern bool DeleteObject(IntPtr hObject);
   #endregion
 
+  /// <summary>The class id of the grip the pointer (an object handle) stands for; empty for anything else.</summary>
+  internal static Guid CRhinoGripObject_ClassId(IntPtr pConstRhinoObject)
+  {
+    if (pConstRhinoObject == IntPtr.Zero) return Guid.Empty;
+    var handle = GCHandle.FromIntPtr(pConstRhinoObject);
+    var grip = handle.Target as Rhino.DocObjects.GripObject;
+    handle.Free();
+    return grip == null ? Guid.Empty : grip.ClassId;
+  }
+
+  /// <summary>
+  /// Selects the objects of the list in the document: the host hands the selection over to the
+  /// callback registered under this call's name, with the document and the flags as parameters.
+  /// </summary>
+  internal static void RHC_RhSeletObjectList(uint docSerialNumber, IntPtr pConstGuidArray, bool persistentSelect, bool ignoreGripsState, bool ignoreLayerLocking, bool ignoreLayerVisibility, bool option5, bool option6, bool option7)
+  {
+    var ids = Rhino.Runtime.InteropWrappers.SimpleArrayGuid.FromPointer(pConstGuidArray);
+    using (var args = new Rhino.Runtime.NamedParametersEventArgs())
+    {
+      args.Set("doc", docSerialNumber);
+      args.Set("objects", ids == null ? new Guid[0] : ids.ToArray());
+      args.Set("persistentSelect", persistentSelect);
+      args.Set("ignoreGripsState", ignoreGripsState);
+      args.Set("ignoreLayerLocking", ignoreLayerLocking);
+      args.Set("ignoreLayerVisibility", ignoreLayerVisibility);
+      Rhino.Runtime.HostUtils.ExecuteNamedCallback("RHC_RhSeletObjectList", args);
+    }
+  }
+
   #region commands plug-in hooks (kept for the host to call)
   internal static Delegate BlockPropertiesHook, DropFileOnRhinoHook, GetBlockAttributeValuesHook, SetBlockAttributeValuesHook, GetTextFieldHook, IsAnnotationStylePageHook;
   /// <summary>Keeps the commands plug-in's callbacks: block properties window, file drop, block attribute values, text field picker, annotation style page check.</summary>
@@ -202,6 +231,97 @@ internal static class UnsafeNativeMethods
   #region render window
   /// <summary>Closes the render window; false when none is open (the stand-in opens none).</summary>
   internal static bool RHC_CloseRenderWindow() { return false; }
+  #region missing assets
+  /// <summary>Deletes the document's block definitions with the ids (and their instances); false when one could not go.</summary>
+  internal static bool RhinoDeleteBlockDefinitions(uint docSerialNumber, IntPtr pConstGuidArray, bool deleteReferences, bool quiet)
+  {
+    var doc = Rhino.RhinoDoc.FromRuntimeSerialNumber(docSerialNumber);
+    var ids = Rhino.Runtime.InteropWrappers.SimpleArrayGuid.FromPointer(pConstGuidArray);
+    if (doc == null || ids == null) return false;
+    bool rc = true;
+    foreach (var id in ids.ToArray())
+    {
+      var idef = doc.InstanceDefinitions.Find(id, true);
+      rc &= idef != null && doc.InstanceDefinitions.Delete(idef.Index, deleteReferences, quiet);
+    }
+    return rc;
+  }
+  static IEnumerable<Rhino.Render.RenderTexture> TexturesUsing(uint docSerialNumber, string filename)
+  {
+    var doc = Rhino.RhinoDoc.FromRuntimeSerialNumber(docSerialNumber);
+    if (doc == null) yield break;
+    foreach (var texture in doc.RenderTextures)
+      if (string.Equals(texture.Filename, filename, StringComparison.OrdinalIgnoreCase)) yield return texture;
+  }
+  /// <summary>The textures that use the image file: their names and ids are appended.</summary>
+  internal static void Rdk_Doc_ListFileUsers(uint docSerialNumber, string filename, IntPtr pStrings, IntPtr pGuids)
+  {
+    var names = Rhino.Runtime.InteropWrappers.ClassArrayString.FromPointer(pStrings);
+    var ids = Rhino.Runtime.InteropWrappers.SimpleArrayGuid.FromPointer(pGuids);
+    foreach (var texture in TexturesUsing(docSerialNumber, filename))
+    {
+      names?.Add(texture.DisplayName);
+      ids?.Append(texture.Id);
+    }
+  }
+  /// <summary>The user's texture library folder.</summary>
+  internal static void Rdk_Globals_RhRdkLibrariesTexturesFolder(IntPtr pString)
+  {
+    Rhino.Runtime.InteropWrappers.StringWrapper.SetStringOnPointer(pString, System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "Textures"));
+  }
+  /// <summary>Points every texture using the file at the new file.</summary>
+  internal static void Rdk_ReplaceTexture(uint docSerialNumber, string oldFilename, string newFilename)
+  {
+    var doc = Rhino.RhinoDoc.FromRuntimeSerialNumber(docSerialNumber);
+    foreach (var texture in new List<Rhino.Render.RenderTexture>(TexturesUsing(docSerialNumber, oldFilename)))
+      texture.SetFilename(newFilename, doc, Rhino.Render.RenderContent.ChangeContexts.Program);
+  }
+  /// <summary>
+  /// For each file, a file of the same name in the folder (or, failing that, of the same name
+  /// with another image extension, which counts as a type change) replaces it in every texture.
+  /// </summary>
+  internal static void Rdk_BulkReplaceTextureFiles(uint docSerialNumber, IntPtr pConstFilenames, string folder, ref bool typeChanged, ref int numReplaced, ref int numRecovered)
+  {
+    var files = Rhino.Runtime.InteropWrappers.ClassArrayString.FromPointer(pConstFilenames);
+    if (files == null || string.IsNullOrEmpty(folder) || !System.IO.Directory.Exists(folder)) return;
+    foreach (var file in files.ToArray())
+    {
+      var name = System.IO.Path.GetFileName((file ?? string.Empty).Replace('\\', '/'));
+      var found = System.IO.Path.Combine(folder, name);
+      if (!System.IO.File.Exists(found))
+      {
+        found = null;
+        foreach (var candidate in System.IO.Directory.GetFiles(folder, System.IO.Path.GetFileNameWithoutExtension(name) + ".*"))
+        {
+          found = candidate;
+          typeChanged = true;
+          break;
+        }
+      }
+      if (found == null) continue;
+      numRecovered++;
+      foreach (var texture in TexturesUsing(docSerialNumber, file)) numReplaced++;
+      Rdk_ReplaceTexture(docSerialNumber, file, found);
+    }
+  }
+  /// <summary>Clears the file of every texture that uses one of the files.</summary>
+  internal static void RdkRemoveTextureFileReferences(uint docSerialNumber, IntPtr pFilenames)
+  {
+    var files = Rhino.Runtime.InteropWrappers.ClassArrayString.FromPointer(pFilenames);
+    if (files == null) return;
+    foreach (var file in files.ToArray())
+      Rdk_ReplaceTexture(docSerialNumber, file, string.Empty);
+  }
+  internal static void Rdk_GetBulkReplaceResultString(int filesFound, int filesReplaced, IntPtr pString)
+  {
+    Rhino.Runtime.InteropWrappers.StringWrapper.SetStringOnPointer(pString, string.Format("{0} file(s) found, {1} texture(s) updated.", filesFound, filesReplaced));
+  }
+  /// <summary>There is no online texture search here: the download fails.</summary>
+  internal static bool Rdk_SearchOnline(uint docSerialNumber, string filename) { return false; }
+  #endregion
+
+  /// <summary>Tiled captures autosave nothing here: there is no tiling.</summary>
+  internal static void RHC_RegisterAutosaveForTiledCapture(bool register) { }
   #endregion
 
   #region object manager

@@ -120,6 +120,177 @@ namespace Tests
     }
 
     [Fact]
+    public void IntegrateCurveGivesTheHalfCircleLengthAndStopsWhenCancelled()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("-TestIntegrate1DCurve");
+        Assert.Matches(@"no token: result = 3\.14159\d*, .*-> PASS", s.Text);
+        Assert.Contains("cancel mid-calculation: result = NaN, integrand evaluations = 5 (cancel requested at 5) -> PASS", s.Text);
+        Assert.DoesNotContain("FAIL", s.Text);
+      }
+    }
+
+    [Fact]
+    public void CatenaryCommandsHangTheCurvesBetweenTheEnds()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("testCatenary");
+        var curves = s.Doc.Objects.OfType<CurveObject>().Select(o => o.CurveGeometry).ToArray();
+        Assert.Equal(4, curves.Length);
+        foreach (var c in curves)
+        {
+          Assert.Equal(0, c.PointAtStart.DistanceTo(new Point3d(0, 10, 0)), 9);
+          Assert.Equal(0, c.PointAtEnd.DistanceTo(new Point3d(10, 10, 0)), 9);
+        }
+        // Through (5, 8): the lowest point is there; parameter 2.5 gives the length 2 a sinh(5 / a) = 5 sinh 2.
+        Assert.Contains("Apex at 5,8,0,", s.Text);
+        Assert.Contains("param 2.5, length " + (5 * Math.Sinh(2)).ToString(System.Globalization.CultureInfo.InvariantCulture).Substring(0, 8), s.Text);
+        Assert.True(curves[0].ClosestPoint(new Point3d(5, 8, 0), out double t) && curves[0].PointAt(t).DistanceTo(new Point3d(5, 8, 0)) < 1e-3);
+        // The apex case hangs down to the height of the apex point.
+        var lowest = curves[3].ToPolyline(0.001, 0.01, 0, 0).ToPolyline().Min(p => p.Y);
+        Assert.Equal(0, lowest, 2);
+
+        // The interactive command: ends, the default gravity (minus Y) and a length shorter than the chord fails.
+        s.Run("-TestMCatenary Mode=Length 0,0,0 10,0,0 \"\" 8");
+        Assert.Contains("Command TestMCatenary: Failure", s.Text);
+        s.Run("-TestMCatenary Mode=Length 0,0,0 10,0,0 \"\" 15");
+        var hung = s.Doc.Objects.OfType<CurveObject>().Last().CurveGeometry;
+        Assert.Equal(15, hung.GetLength(), 2);
+      }
+    }
+
+    [Fact]
+    public void DisplayAttributeTestsReadBackWhatTheSettersStored()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("TestJalveTia4");
+        s.Run("TestJalveTia5");
+        Assert.Contains("Light/Clipping Diaplay Property Success", s.Text);
+        s.Run("TestJalveTia2");
+        s.Run("TestJalveTia3");
+        Assert.Contains("Shadows/Grid Display Property Success", s.Text);
+        s.Run("TestJalveTia6");
+        s.Run("TestJalveTia7");
+        Assert.Contains("General Display Property Success", s.Text);
+        Assert.DoesNotContain("FAILED", s.Text);
+      }
+    }
+
+    [Fact]
+    public void AddPageViewTestPassesAndClosesItsPages()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var active = s.Doc.Views.ActiveView;
+        s.Run("TestAddPageViewSetActive");
+        Assert.Contains("TestAddPageViewSetActive: ALL PASS", s.Text);
+        Assert.Empty(s.Doc.Views.GetPageViews());
+        Assert.Same(active, s.Doc.Views.ActiveView);
+      }
+    }
+
+    [Fact]
+    public void ConvexHull3DOfACubeHasSixSquareFaces()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var ids = new System.Collections.Generic.List<Guid>();
+        for (int i = 0; i < 8; i++)
+          ids.Add(s.Doc.Objects.AddPoint(new Point3d(i & 1, (i >> 1) & 1, (i >> 2) & 1)));
+        ids.Add(s.Doc.Objects.AddPoint(new Point3d(0.5, 0.5, 0.5)));
+        s.Run("TestQuasarenConvexHull3D " + string.Join(" ", ids) + " \"\"");
+        var outlines = s.Doc.Objects.OfType<CurveObject>().Select(o => o.CurveGeometry).ToArray();
+        Assert.Equal(6, outlines.Length);
+        foreach (var c in outlines)
+        {
+          Assert.True(c.TryGetPolyline(out var pl));
+          Assert.Equal(5, pl.Count);
+          Assert.Equal(4, pl.Length, 9);
+        }
+        var hull = Assert.Single(s.Doc.Objects.OfType<MeshObject>()).MeshGeometry;
+        Assert.Equal(8, hull.Vertices.Count);
+        Assert.Equal(12, hull.Faces.Count);
+      }
+    }
+
+    [Fact]
+    public void MarkNGonsLabelsTheNgonAndTheLooseFaces()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // A hexagon is one n-gon of four triangles; a plane of one quad has no n-gon.
+        var hexagon = new Polyline(Enumerable.Range(0, 6).Select(i => new Point3d(Math.Cos(i * Math.PI / 3), Math.Sin(i * Math.PI / 3), 0)));
+        hexagon.Add(hexagon[0]);
+        var a = s.Doc.Objects.AddMesh(Mesh.CreateFromClosedPolyline(hexagon));
+        s.Run("TestMarkNGons " + a);
+        var dot = Assert.Single(s.Doc.Objects.OfType<TextDotObject>());
+        Assert.Equal("4", ((TextDot)dot.Geometry).Text);
+        Assert.Equal(0, ((TextDot)dot.Geometry).Point.DistanceTo(Point3d.Origin), 9);
+
+        var b = s.Doc.Objects.AddMesh(Mesh.CreateFromPlane(Plane.WorldXY, new Interval(0, 1), new Interval(0, 1), 1, 1));
+        s.Run("TestMarkNGons NGonsOnly " + b);
+        Assert.Equal(new[] { "4", "4" }, s.Doc.Objects.OfType<TextDotObject>().Select(d => ((TextDot)d.Geometry).Text).ToArray());
+      }
+    }
+
+    [Fact]
+    public void TextDotUserInterfaceObjectsAreAddedAndRemovedTogether()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("TestTextDotUIObject 1,2,3");
+        s.Run("TestTextDotUIObject 4,5,6");
+        var dots = s.Doc.ViewUserInterface.OfType<Commands.Commands.Developer.CustomUserInterfaceObject>().ToArray();
+        Assert.Equal(2, dots.Length);
+        // A right click steps the label back from I to G2.
+        dots[0].PerformClick(Rhino.UI.MouseButton.Right);
+        Assert.Equal("G2", dots[0].Text);
+        s.Run("RemoveAllCustomUIObjects");
+        Assert.Empty(s.Doc.ViewUserInterface);
+        s.Run("RemoveAllCustomUIObjects");
+        Assert.Contains("Command RemoveAllCustomUIObjects: Nothing", s.Text);
+      }
+    }
+
+    [Fact]
+    public void HatchPatternFromCurvesKeepsTheLinesInsideTheTile()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var line = s.Doc.Objects.AddLine(new Point3d(0, 0, 0), new Point3d(10, 10, 0));
+        int before = s.Doc.HatchPatterns.Count;
+        s.Run("TestHatchPattern 0,0,0 10,10,0 " + line + " \"\" \"\"");
+        Assert.Equal(before + 1, s.Doc.HatchPatterns.Count);
+        var pattern = s.Doc.HatchPatterns[s.Doc.HatchPatterns.CurrentHatchPatternIndex];
+        Assert.Equal("Model Pattern 1", pattern.Name);
+        var hatchLine = Assert.Single(pattern.HatchLines);
+        Assert.Equal(Math.PI / 4, hatchLine.Angle, 6);
+      }
+    }
+
+    [Fact]
+    public void SplashCardsAndRtfApplyModeKeepTheChosenOptions()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var settings = PersistentSettings.FromPlugInId(new Guid("22b59a32-7fa8-45a9-940c-8e04d58cb3a9"));
+        bool before = settings.GetBool("Rhino.Splash.ShowCards", true);
+        s.Run("SplashCards ShowCards \"\"");
+        Assert.Equal(!before, settings.GetBool("Rhino.Splash.ShowCards", true));
+        s.Run("SplashCards ShowCards \"\"");
+        Assert.Equal(before, settings.GetBool("Rhino.Splash.ShowCards", true));
+
+        s.Run("TestRtfApplyModes RtfFontApplyMode=AllText \"\"");
+        Assert.Equal(Rhino.UI.ViewModels.RtfFontApplyModes.AllText, Rhino.UI.ViewModels.AnnotationViewModel.RtfFontApplyMode);
+        s.Run("TestRtfApplyModes RtfFontApplyMode=Selection \"\"");
+        Assert.Equal(Rhino.UI.ViewModels.RtfFontApplyModes.Selection, Rhino.UI.ViewModels.AnnotationViewModel.RtfFontApplyMode);
+      }
+    }
+
+    [Fact]
     public void TestCommandsToggleDailyBuildsAndExceptionReports()
     {
       using (var s = new CommandsTests.Session())

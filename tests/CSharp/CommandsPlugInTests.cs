@@ -39,6 +39,48 @@ namespace Tests
       }
     }
     [Fact]
+    public void NamedSelectionsSavesTheSelectionAndSelectsItAgainByName()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var a = s.Doc.Objects.AddPoint(new Point3d(0, 0, 0));
+        var b = s.Doc.Objects.AddPoint(new Point3d(1, 0, 0));
+        s.Run("-NamedSelections Save Empty");
+        Assert.Contains("No selected objects found", s.Text);
+        s.Doc.Objects.FindId(a).Select(true);
+        s.Run("-NamedSelections Save Corner");
+        s.Doc.Objects.UnselectAll();
+        s.Run("-NamedSelections List");
+        Assert.Contains("Corner", s.Text);
+        s.Run("-NamedSelections Select Corner");
+        Assert.True(s.Doc.Objects.FindId(a).IsSelected(false) > 0);
+        Assert.Equal(0, s.Doc.Objects.FindId(b).IsSelected(false));
+
+        // Interactive, the command opens the Named Selections panel of the document.
+        s.Run("NamedSelections");
+        var id = Commands.UI.NamedSelectionsPanel.PanelId;
+        Assert.True(Rhino.UI.Panels.IsPanelVisible(id));
+        Assert.IsType<Commands.UI.NamedSelectionsPanel>(Rhino.UI.Panels.GetPanel(id, s.Doc.RuntimeSerialNumber));
+      }
+    }
+    [Fact]
+    public void LicensesPageListsNoLicenceWhileTheLicenceServiceRefuses()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // The plug-in adds the page to the Options dialog through the view model.
+        var vm = typeof(Commands.Commands.PointCommand).Assembly.GetType("Commands.ViewModels.LicenseOptionsViewModel");
+        var pages = new System.Collections.Generic.List<Rhino.UI.OptionsDialogPage>();
+        vm.GetMethod("OptionsDialogPages").Invoke(null, new object[] { pages });
+        var page = Assert.Single(pages);
+        Assert.Equal("Licenses", page.EnglishPageTitle);
+        var panel = Assert.IsAssignableFrom<Eto.Forms.Panel>(page.PageControl);
+        Assert.True(page.OnActivate(true));
+        var labels = ((Eto.Forms.Container)panel.Content).Children.OfType<Eto.Forms.Label>().Select(l => l.Text);
+        Assert.Contains("There are no licenses to display", labels);
+      }
+    }
+    [Fact]
     public void SubDRevolvedPrimitivesAddControlNetsWithTheTypedCounts()
     {
       using (var s = new CommandsTests.Session())

@@ -57,7 +57,7 @@ namespace Commands.UI
 
       ViewModel?.WatchDocumentObjects(true);
 
-      if (Command.InCommand())
+      if (Rhino.Commands.Command.InCommand())
       {
         ViewModel?.RunStartupEvent();
       }

@@ -1055,7 +1055,7 @@ namespace Commands.ViewModels
 
       ro.Attributes.UserData.Add(userData);
     }
-    public void CreateNamedSectionButtonClick(string selectionName, RunMode mode, bool replaceExisting, Control parent)
+    public void CreateNamedSectionButtonClick(string selectionName, RunMode mode, bool replaceExisting, Control parent = null)
     {
       var doc = RhinoDoc.FromRuntimeSerialNumber(DocumentRuntimeSerial);
       if (DocumentRuntimeSerial == 0)
@@ -1503,7 +1503,7 @@ namespace Commands.ViewModels
         return;
       }
 
-      if (RhinoApp.InCommand >= 1)
+      if (RhinoApp.InCommand() >= 1)
       {
         RhinoApp.RunScript("-_SelNone", false);
       }
@@ -1516,7 +1516,7 @@ namespace Commands.ViewModels
       {
         objectOnlySelectionSetCmd.SelectionSetItem = selectedNamedSelection;
         RhinoApp.RunScript(objectOnlySelectionSetCmd.EnglishName, false);
-        if (RhinoApp.InCommand >= 1)
+        if (RhinoApp.InCommand() >= 1)
         {
           RhinoApp.RunScript(objectOnlySelectionSetCmd.EnglishName, false);
         }
@@ -1524,7 +1524,7 @@ namespace Commands.ViewModels
 
       selectNamedCmd.SelectionSetItem = selectedNamedSelection;
       RhinoApp.RunScript(selectNamedCmd.EnglishName, false);
-      if (RhinoApp.InCommand >= 1)
+      if (RhinoApp.InCommand() >= 1)
       {
         RhinoApp.RunScript(selectNamedCmd.EnglishName, false);
       }

@@ -1,6 +1,6 @@
 Namespace Grasshopper.GUI
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Class EH_RevisionEditor
+Partial Class GH_RevisionEditor
   Inherits System.Windows.Forms.Form
 
   'Form overrides dispose to clean up the component list.
@@ -82,7 +82,7 @@ Partial Class EH_RevisionEditor
     Me.txtRevision.Size = New System.Drawing.Size(338, 122)
     Me.txtRevision.TabIndex = 2
     '
-    'EH_RevisionEditor
+    'GH_RevisionEditor
     '
     Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
     Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
@@ -94,7 +94,7 @@ Partial Class EH_RevisionEditor
     Me.KeyPreview = True
     Me.MaximizeBox = False
     Me.MinimizeBox = False
-    Me.Name = "EH_RevisionEditor"
+    Me.Name = "GH_RevisionEditor"
     Me.Padding = New System.Windows.Forms.Padding(5)
     Me.ShowIcon = False
     Me.ShowInTaskbar = False

@@ -9,6 +9,11 @@ Namespace Grasshopper.GUI
     Private ReadOnly m_args As MouseEventArgs
     Private ReadOnly m_canvasLocation As PointF
 
+    ''' <summary>An event without buttons at the origin, for interactions that start without a click.</summary>
+    Public Sub New()
+      m_args = New MouseEventArgs(MouseButtons.None, 0, 0, 0, 0)
+    End Sub
+
     Public Sub New(ByVal viewport As Canvas.GH_Viewport, ByVal args As MouseEventArgs)
       m_args = args
       m_canvasLocation = viewport.UnprojectPoint(New PointF(args.X, args.Y))

@@ -11,6 +11,68 @@ Namespace Grasshopper.GUI
   Partial Public Class GH_DocumentEditor
     Inherits Windows.Forms.Form
 
+    Public Delegate Sub EditorFoldStateChangedEventHandler(ByVal sender As GH_DocumentEditor, ByVal e As EventArgs)
+    ''' <summary>Raised when the editor folds up or opens again.</summary>
+    Public Event EditorFoldStateChanged As EditorFoldStateChangedEventHandler
+
+    ''' <summary>The canvas that shows the document being edited.</summary>
+    Friend WithEvents Canvas As Global.Grasshopper.GUI.Canvas.GH_Canvas
+    ''' <summary>The ribbon with the tabs of the loaded objects.</summary>
+    Friend WithEvents Ribbon As Global.Grasshopper.GUI.Ribbon.GH_Ribbon
+    Private ReadOnly m_shepard As GH_FormShepard
+    Private m_collapsed As Boolean
+    Private m_statusbar_message As GH_RuntimeMessage
+
+    Public Sub New()
+      Text = "Grasshopper"
+      Canvas = New Global.Grasshopper.GUI.Canvas.GH_Canvas() With {.Dock = DockStyle.Fill}
+      Ribbon = New Global.Grasshopper.GUI.Ribbon.GH_Ribbon() With {.Dock = DockStyle.Top}
+      Controls.Add(Canvas)
+      Controls.Add(Ribbon)
+      m_shepard = New GH_FormShepard(Me)
+    End Sub
+
+    ''' <summary>Keeps the tool windows of the editor in place beside it.</summary>
+    Public ReadOnly Property FormShepard As GH_FormShepard
+      Get
+        Return m_shepard
+      End Get
+    End Property
+
+    ''' <summary>Whether the editor is folded up; a folded editor hides its tool windows.</summary>
+    Public Property Collapsed As Boolean
+      Get
+        Return m_collapsed
+      End Get
+      Set(ByVal value As Boolean)
+        If value = m_collapsed Then Return
+        m_collapsed = value
+        RaiseEvent EditorFoldStateChanged(Me, EventArgs.Empty)
+      End Set
+    End Property
+
+    ''' <summary>Hides the editor while the user works in the host views.</summary>
+    Public Sub FadeOut()
+      If Not Visible Then Return
+      Hide()
+    End Sub
+    ''' <summary>Shows the editor again after FadeOut.</summary>
+    Public Sub FadeIn()
+      If Visible Then Return
+      Show()
+      [Select]()
+    End Sub
+
+    ''' <summary>The last message shown in the status bar, Nothing once cleared.</summary>
+    Public ReadOnly Property StatusBarEvent As GH_RuntimeMessage
+      Get
+        Return m_statusbar_message
+      End Get
+    End Property
+    ''' <summary>Shows a message in the status bar; Nothing clears it.</summary>
+    Public Sub SetStatusBarEvent(ByVal [event] As GH_RuntimeMessage)
+      m_statusbar_message = [event]
+    End Sub
   End Class
 
 

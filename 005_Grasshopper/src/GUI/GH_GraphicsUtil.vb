@@ -207,6 +207,10 @@ Namespace Grasshopper.GUI
       Return Color.FromArgb(col.A, rr, gg, bb)
     End Function
 
+    ''' <summary>Same as BlendInteger, for a result used as a colour channel or alpha.</summary>
+    Public Shared Function BlendByte(t0 As Double, t1 As Double, a0 As Integer, a1 As Integer, t As Double) As Integer
+      Return BlendInteger(t0, t1, a0, a1, t)
+    End Function
     Public Shared Function BlendInteger(t0 As Double, t1 As Double, a0 As Integer, a1 As Integer, t As Double) As Integer
       ' Swapping both pairs together keeps a0 tied to t0.
       If t0 > t1 Then
@@ -574,7 +578,7 @@ Namespace Grasshopper.GUI
       ' bottom-left. Rotating it by -90 degrees about that point makes it read bottom to top
       ' inside rec.
       path.AddString(text, font.FontFamily, font.Style, font.Size, New RectangleF(rec.X, rec.Bottom, rec.Height, rec.Width), format)
-      Dim mat As New Matrix()
+      Dim mat As New Drawing2D.Matrix()
       mat.RotateAt(-90.0F, New PointF(rec.X, rec.Bottom))
       path.Transform(mat)
       mat.Dispose()
@@ -766,7 +770,7 @@ Namespace Grasshopper.GUI
       Dim cachedClip As GraphicsState = g.Save
       g.SetClip(rec)
       g.DrawPolygon(upper, polps)
-      g.FillPolygon(Brushes.Black, New PointF() {polps(2), polps(3), New Point(rec.Right, rec.Bottom)})
+      g.FillPolygon(Brushes.Black, New PointF() {polps(2), polps(3), New Drawing.Point(rec.Right, rec.Bottom)})
       g.DrawPolygon(restricted, polps)
       g.Restore(cachedClip)
       upper.Dispose()
@@ -1200,7 +1204,7 @@ Namespace Grasshopper.GUI
       End If
       Return New PointF(x, y)
     End Function
-    Public Shared Function BoxClosestPoint(pt As Point, box As Rectangle) As Point
+    Public Shared Function BoxClosestPoint(pt As Drawing.Point, box As Rectangle) As Drawing.Point
       If box.Contains(pt) Then Return pt
       Dim x As Integer
       If pt.X < box.X Then
@@ -1218,7 +1222,7 @@ Namespace Grasshopper.GUI
       Else
         y = pt.Y
       End If
-      Return New Point(x, y)
+      Return New Drawing.Point(x, y)
     End Function
     Public Shared Function BoxFurthestPoint(pt As PointF, box As RectangleF) As PointF
       Dim x = box.X + box.Width / 2.0F
@@ -1229,13 +1233,13 @@ Namespace Grasshopper.GUI
       If pt.Y > y Then y = box.Top Else y = box.Bottom
       Return New PointF(x, y)
     End Function
-    Public Shared Function BoxFurthestPoint(pt As Point, box As Rectangle) As Point
+    Public Shared Function BoxFurthestPoint(pt As Drawing.Point, box As Rectangle) As Drawing.Point
       ' Integer division, so for odd sizes the centre line rounds down.
       Dim x = box.X + (box.Width \ 2)
       Dim y = box.Y + (box.Height \ 2)
       If pt.X > x Then x = box.Left Else x = box.Right
       If pt.Y > y Then y = box.Top Else y = box.Bottom
-      Return New Point(x, y)
+      Return New Drawing.Point(x, y)
     End Function
     Public Shared Function BoxViewCone(pt As PointF, box As RectangleF) As GraphicsPath
       If box.Contains(pt) Then Return Nothing

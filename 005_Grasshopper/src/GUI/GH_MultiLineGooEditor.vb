@@ -20,8 +20,8 @@ Public Class GH_MultilineGooEditor
   ''' </summary>
   Public Sub New()
     InitializeComponent()
-    Me.Width = GUI.Global_Proc.UiAdjust(200)
-    Me.Height = GUI.Global_Proc.UiAdjust(300)
+    Me.Width = Global_Proc.UiAdjust(200)
+    Me.Height = Global_Proc.UiAdjust(300)
   End Sub
 
   Private m_parsePaths As Boolean = True

@@ -17,11 +17,11 @@ Namespace Grasshopper.GUI
     Public Shared Function FilletBoxOutline(boxes As IEnumerable(Of Rectangle), radius As Integer) As GraphicsPath
       If (boxes Is Nothing) Then Throw New ArgumentNullException("boxes")
 
-      Dim outline As List(Of Point()) = BoxUnion(boxes)
+      Dim outline As List(Of Drawing.Point()) = BoxUnion(boxes)
       If (outline Is Nothing) Then Return Nothing
 
       Dim path As GraphicsPath = New GraphicsPath()
-      For Each figure As Point() In outline
+      For Each figure As Drawing.Point() In outline
         Dim fig_path As GraphicsPath = FilletPolyline(figure, radius)
         If (Not fig_path Is Nothing) Then
           ' AddPath copies the figure, so the temporary path can be disposed straight away.
@@ -41,24 +41,24 @@ Namespace Grasshopper.GUI
       If (boxesT Is Nothing) Then Return Nothing
 
 
-      Dim outlines As List(Of Point()) = New List(Of Point())
+      Dim outlines As List(Of Drawing.Point()) = New List(Of Drawing.Point())
       ' Keyed by corner so that a box whose bottom-left corner already lies on a traced outline
       ' does not start a second copy of it. PointComparer supplies the total order
       ' SortedDictionary requires.
-      Dim used_corners As SortedDictionary(Of Point, Integer) = New SortedDictionary(Of Point, Integer)(New PointComparer())
+      Dim used_corners As SortedDictionary(Of Drawing.Point, Integer) = New SortedDictionary(Of Drawing.Point, Integer)(New PointComparer())
 
       For q As Integer = 0 To boxesT.Length - 1
 
         Dim bb As Drawing.Rectangle = boxesT(q)
 
         'Get the BottomLeft corner
-        Dim start_corner As Point = New Point(bb.X, bb.Bottom)
+        Dim start_corner As Drawing.Point = New Drawing.Point(bb.X, bb.Bottom)
         ' Each figure starts at the bottom-left corner of the first box not yet visited. The walk
         ' ends when it returns to this point, so the list is closed (first = last).
         If (used_corners.ContainsKey(start_corner)) Then Continue For
 
         'Start a new outline.
-        Dim figure_points As List(Of Point) = New List(Of Point)()
+        Dim figure_points As List(Of Drawing.Point) = New List(Of Drawing.Point)()
         figure_points.Add(start_corner)
 
         'Work out which corners we are amongst.
@@ -89,9 +89,9 @@ Namespace Grasshopper.GUI
         ' figures are left alone.
         If (figure_points.Count > 5) Then
 
-          Dim a As Point = figure_points(0)
-          Dim b As Point = figure_points(1)
-          Dim c As Point = figure_points(figure_points.Count - 2)
+          Dim a As Drawing.Point = figure_points(0)
+          Dim b As Drawing.Point = figure_points(1)
+          Dim c As Drawing.Point = figure_points(figure_points.Count - 2)
 
           ' a is both the first and the last point. It is redundant when it lies on a line with
           ' its two neighbours b and c.
@@ -136,7 +136,7 @@ Namespace Grasshopper.GUI
     ''' </summary>
     Private Shared Function BoxUnion_MoveUp(p0 As Drawing.Point, boxes As Rectangle(), box_idx As Integer, outline As List(Of Drawing.Point)) As Boolean
       'Move from the p0 to the corners "above" us.
-      Dim p1 As Point = New Point(boxes(box_idx).Left, boxes(box_idx).Top)
+      Dim p1 As Drawing.Point = New Drawing.Point(boxes(box_idx).Left, boxes(box_idx).Top)
       outline.Add(p1)
 
       'Check that we're not back to start.
@@ -163,7 +163,7 @@ Namespace Grasshopper.GUI
 
     Private Shared Function BoxUnion_MoveRight(p0 As Drawing.Point, boxes As Rectangle(), box_idx As Integer, outline As List(Of Drawing.Point)) As Boolean
 
-      Dim p1 As Point = New Point(boxes(box_idx).Right, boxes(box_idx).Top)
+      Dim p1 As Drawing.Point = New Drawing.Point(boxes(box_idx).Right, boxes(box_idx).Top)
       Dim best As Integer = Integer.MaxValue
       Dim best_idx As Integer = -1
 
@@ -186,7 +186,7 @@ Namespace Grasshopper.GUI
       Next
 
       If (best_idx >= 0) Then
-        p1 = New Point(boxes(best_idx).Left, boxes(best_idx).Bottom)
+        p1 = New Drawing.Point(boxes(best_idx).Left, boxes(best_idx).Bottom)
         outline.Add(p1)
 
         If (outline(0) = p1) Then Return True
@@ -204,7 +204,7 @@ Namespace Grasshopper.GUI
 
     Private Shared Function BoxUnion_MoveDown(p0 As Drawing.Point, boxes As Rectangle(), box_idx As Integer, outline As List(Of Drawing.Point)) As Boolean
 
-      Dim p1 As Point = New Point(boxes(box_idx).Right, boxes(box_idx).Bottom)
+      Dim p1 As Drawing.Point = New Drawing.Point(boxes(box_idx).Right, boxes(box_idx).Bottom)
       outline.Add(p1)
 
       If (outline(0) = p1) Then Return True
@@ -225,7 +225,7 @@ Namespace Grasshopper.GUI
 
     Private Shared Function BoxUnion_MoveLeft(p0 As Drawing.Point, boxes As Rectangle(), box_idx As Integer, outline As List(Of Drawing.Point)) As Boolean
 
-      Dim p1 As Point = New Point(boxes(box_idx).Left, boxes(box_idx).Bottom)
+      Dim p1 As Drawing.Point = New Drawing.Point(boxes(box_idx).Left, boxes(box_idx).Bottom)
       Dim best As Integer = Integer.MaxValue
       Dim best_idx As Integer = -1
 
@@ -250,7 +250,7 @@ Namespace Grasshopper.GUI
 
       If (best_idx >= 0) Then
 
-        p1 = New Point(boxes(best_idx).Right, boxes(best_idx).Top)
+        p1 = New Drawing.Point(boxes(best_idx).Right, boxes(best_idx).Top)
         outline.Add(p1)
         Return (BoxUnion_MoveDown(p1, boxes, best_idx, outline))
       End If
@@ -285,7 +285,7 @@ Namespace Grasshopper.GUI
 
       ' With the identity matrix, the region comes back as non-overlapping horizontal bands. This
       ' is the input the corner walk expects.
-      Dim R As Drawing.RectangleF() = region.GetRegionScans(New Matrix())
+      Dim R As Drawing.RectangleF() = region.GetRegionScans(New Drawing2D.Matrix())
       region.Dispose()
 
       ' Null input, or input with no box of positive area, gives Nothing rather than an empty

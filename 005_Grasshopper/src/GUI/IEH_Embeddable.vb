@@ -2,7 +2,7 @@ Namespace Grasshopper.GUI
 ''' <summary>
 ''' Both hooks return nothing, so neither can report failure as a result.
 ''' </summary>
-Public Interface IEH_Embeddable
+Public Interface IGH_Embeddable
 
     Sub PrepareForCommit()
     Sub PrepareForCancel()

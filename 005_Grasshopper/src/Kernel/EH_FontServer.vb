@@ -224,6 +224,9 @@ Public NotInheritable Class GH_FontServer
     Public Shared Function NewFont(family As String, size As Single, style As FontStyle) As Font
       Return CreateFont(family, size, style)
     End Function
+    Public Shared Function NewFont(family As FontFamily, size As Single) As Font
+      Return NewFont(family, size, FontStyle.Regular)
+    End Function
     Public Shared Function NewFont(family As FontFamily, size As Single, style As FontStyle) As Font
       If family.IsStyleAvailable(style) Then Return New Font(family, size, style)
       Return New Font(family, size)

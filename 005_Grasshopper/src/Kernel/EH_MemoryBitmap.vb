@@ -8,7 +8,7 @@ Namespace Grasshopper.Kernel
   ''' Locks a 32-bit ARGB bitmap for direct byte access. The bitmap stays locked until ReleaseMemory
   ''' is called, and the pixel accessors throw after release.
   ''' </summary>
-  Public NotInheritable Class EH_MemoryBitmap
+  Public NotInheritable Class GH_MemoryBitmap
 
 #Region " Members "
 
@@ -17,13 +17,15 @@ Namespace Grasshopper.Kernel
     Protected m_wrap As WrapMode
     Protected m_W As Integer
     Protected m_H As Integer
+    ''' <summary>The pixels as they were when locked; Release(False) puts them back.</summary>
+    Private m_backup As Byte()
 
 #End Region
 
 #Region " Constructors "
 
     Public Sub New(ByVal nSource As Bitmap)
-      Me.New(nSource, WrapMode.Clamp, True)
+      Me.New(nSource, WrapMode.Clamp, False)
     End Sub
 
     Public Sub New(ByVal nSource As Bitmap, ByVal for_reading_only As Boolean)
@@ -31,7 +33,7 @@ Namespace Grasshopper.Kernel
     End Sub
 
     Public Sub New(ByVal nSource As Bitmap, ByVal nWrapMode As WrapMode)
-      Me.New(nSource, nWrapMode, True)
+      Me.New(nSource, nWrapMode, False)
     End Sub
 
     Public Sub New(ByVal nSource As Bitmap, ByVal nWrapMode As WrapMode, ByVal for_reading_only As Boolean)
@@ -59,6 +61,8 @@ Namespace Grasshopper.Kernel
         m_data = m_source.LockBits(rec, ImageLockMode.ReadOnly, nSource.PixelFormat)
       Else
         m_data = m_source.LockBits(rec, ImageLockMode.ReadWrite, nSource.PixelFormat)
+        m_backup = New Byte(m_data.Stride * m_H - 1) {}
+        Marshal.Copy(m_data.Scan0, m_backup, 0, m_backup.Length)
       End If
 
     End Sub
@@ -75,6 +79,19 @@ Namespace Grasshopper.Kernel
         m_source.UnlockBits(m_data)
         m_data = Nothing
       End If
+    End Sub
+
+    ''' <summary>
+    ''' Unlocks the bitmap. With apply the changes made through this object stay in the bitmap;
+    ''' without it the pixels are put back as they were when locked.
+    ''' </summary>
+    Public Sub Release(ByVal apply As Boolean)
+      If (m_data Is Nothing) Then Return
+      If (Not apply) AndAlso (m_backup IsNot Nothing) Then
+        Marshal.Copy(m_backup, 0, m_data.Scan0, m_backup.Length)
+      End If
+      m_backup = Nothing
+      ReleaseMemory()
     End Sub
 
 #End Region
@@ -134,12 +151,12 @@ Namespace Grasshopper.Kernel
           Return x
 
         Case WrapMode.Tile
-          Return EH_MathUtil.WrapInteger(x, m_W)
+          Return GH_MathUtil.WrapInteger(x, m_W)
 
         Case WrapMode.TileFlipXY
           ' Mirroring example: with width 4, a wrapped value of 5 becomes 8 - 1 - 5 = 2, so
           ' columns repeat as 0 1 2 3 3 2 1 0.
-          x = EH_MathUtil.WrapInteger(x, 2 * m_W)
+          x = GH_MathUtil.WrapInteger(x, 2 * m_W)
           If x >= m_W Then
             'Use mirroring instead of duplicating
             x = 2 * m_W - 1 - x
@@ -157,10 +174,10 @@ Namespace Grasshopper.Kernel
           Return y
 
         Case WrapMode.Tile
-          Return EH_MathUtil.WrapInteger(y, m_H)
+          Return GH_MathUtil.WrapInteger(y, m_H)
 
         Case WrapMode.TileFlipXY
-          y = EH_MathUtil.WrapInteger(y, 2 * m_H)
+          y = GH_MathUtil.WrapInteger(y, 2 * m_H)
           If y >= m_H Then
             'Use mirroring instead of duplicating
             y = 2 * m_H - 1 - y
@@ -282,6 +299,183 @@ Namespace Grasshopper.Kernel
     End Function
 
 #End Region
+
+#End Region
+
+#Region " Channel Filters "
+
+    Private Function ReadPixels() As Byte()
+      Dim bytes(m_data.Stride * m_H - 1) As Byte
+      Marshal.Copy(m_data.Scan0, bytes, 0, bytes.Length)
+      Return bytes
+    End Function
+
+    Private Sub WritePixels(ByVal bytes As Byte())
+      Marshal.Copy(bytes, 0, m_data.Scan0, bytes.Length)
+    End Sub
+
+    ''' <summary>Byte offsets of the channels within a pixel (stored as B, G, R, A).</summary>
+    Private Shared Function ChannelOffsets(ByVal channels As GH_BitmapChannel) As List(Of Integer)
+      Dim offsets As New List(Of Integer)
+      If (channels And GH_BitmapChannel.B) = GH_BitmapChannel.B Then offsets.Add(0)
+      If (channels And GH_BitmapChannel.G) = GH_BitmapChannel.G Then offsets.Add(1)
+      If (channels And GH_BitmapChannel.R) = GH_BitmapChannel.R Then offsets.Add(2)
+      If (channels And GH_BitmapChannel.A) = GH_BitmapChannel.A Then offsets.Add(3)
+      Return offsets
+    End Function
+
+    ''' <summary>True when any pixel is not fully opaque.</summary>
+    Public ReadOnly Property HasAlphaChannel As Boolean
+      Get
+        For y As Integer = 0 To m_H - 1
+          For x As Integer = 0 To m_W - 1
+            If A(x, y) < 255 Then Return True
+          Next
+        Next
+        Return False
+      End Get
+    End Property
+
+    ''' <summary>Sets the given channels of every pixel to one value.</summary>
+    Public Sub Filter_Equalize(ByVal channels As GH_BitmapChannel, ByVal value As Byte)
+      Dim offsets = ChannelOffsets(channels)
+      Dim bytes = ReadPixels()
+      For y As Integer = 0 To m_H - 1
+        For x As Integer = 0 To m_W - 1
+          Dim i As Integer = m_data.Stride * y + 4 * x
+          For Each offset As Integer In offsets
+            bytes(i + offset) = value
+          Next
+        Next
+      Next
+      WritePixels(bytes)
+    End Sub
+
+    ''' <summary>Copies one channel into another for every pixel.</summary>
+    Public Sub CopyChannel(ByVal source As GH_BitmapChannel, ByVal target As GH_BitmapChannel)
+      Dim s As Integer = ChannelOffsets(source)(0)
+      Dim t As Integer = ChannelOffsets(target)(0)
+      Dim bytes = ReadPixels()
+      For y As Integer = 0 To m_H - 1
+        For x As Integer = 0 To m_W - 1
+          Dim i As Integer = m_data.Stride * y + 4 * x
+          bytes(i + t) = bytes(i + s)
+        Next
+      Next
+      WritePixels(bytes)
+    End Sub
+
+    ''' <summary>Replaces the colour of every pixel, alpha kept, by what the function makes of it.</summary>
+    Private Sub MapColours(ByVal map As Func(Of Color, Color))
+      Dim bytes = ReadPixels()
+      For y As Integer = 0 To m_H - 1
+        For x As Integer = 0 To m_W - 1
+          Dim i As Integer = m_data.Stride * y + 4 * x
+          Dim c As Color = map(Color.FromArgb(bytes(i + 3), bytes(i + 2), bytes(i + 1), bytes(i)))
+          bytes(i + 2) = c.R
+          bytes(i + 1) = c.G
+          bytes(i) = c.B
+        Next
+      Next
+      WritePixels(bytes)
+    End Sub
+
+    ''' <summary>Shows the brightness of every pixel as grey.</summary>
+    Public Sub Filter_GreyScale()
+      MapColours(Function(c)
+                   Dim v As Integer = Convert.ToInt32(255 * c.GetBrightness())
+                   Return Color.FromArgb(v, v, v)
+                 End Function)
+    End Sub
+
+    ''' <summary>Shows the saturation of every pixel as grey.</summary>
+    Public Sub Filter_SatScale()
+      MapColours(Function(c)
+                   Dim v As Integer = Convert.ToInt32(255 * c.GetSaturation())
+                   Return Color.FromArgb(v, v, v)
+                 End Function)
+    End Sub
+
+    ''' <summary>Shows the hue of every pixel as the fully saturated colour of that hue.</summary>
+    Public Sub Filter_SpectrumScale()
+      MapColours(Function(c)
+                   Dim h As Double = c.GetHue() / 60.0
+                   Dim sector As Integer = CInt(Math.Floor(h)) Mod 6
+                   Dim f As Integer = Convert.ToInt32(255 * (h - Math.Floor(h)))
+                   Select Case sector
+                     Case 0 : Return Color.FromArgb(255, f, 0)
+                     Case 1 : Return Color.FromArgb(255 - f, 255, 0)
+                     Case 2 : Return Color.FromArgb(0, 255, f)
+                     Case 3 : Return Color.FromArgb(0, 255 - f, 255)
+                     Case 4 : Return Color.FromArgb(f, 0, 255)
+                     Case Else : Return Color.FromArgb(255, 0, 255 - f)
+                   End Select
+                 End Function)
+    End Sub
+
+    ''' <summary>
+    ''' Fades the alpha towards the given value over the padding width at each side: the outermost
+    ''' pixels get that value, pixels the padding width in keep their own.
+    ''' </summary>
+    Public Sub Filter_AlphaEdges(ByVal edges As Padding, ByVal alpha As Integer)
+      Dim bytes = ReadPixels()
+      For y As Integer = 0 To m_H - 1
+        For x As Integer = 0 To m_W - 1
+          Dim t As Double = 1.0
+          If x < edges.Left Then t = Math.Min(t, x / edges.Left)
+          If (m_W - 1 - x) < edges.Right Then t = Math.Min(t, (m_W - 1 - x) / edges.Right)
+          If y < edges.Top Then t = Math.Min(t, y / edges.Top)
+          If (m_H - 1 - y) < edges.Bottom Then t = Math.Min(t, (m_H - 1 - y) / edges.Bottom)
+          If t >= 1.0 Then Continue For
+          Dim i As Integer = m_data.Stride * y + 4 * x + 3
+          bytes(i) = CByte(Math.Max(0, Math.Min(255, Convert.ToInt32(alpha + t * (bytes(i) - alpha)))))
+        Next
+      Next
+      WritePixels(bytes)
+    End Sub
+
+    ''' <summary>
+    ''' Box-blurs the alpha channel only, with the given horizontal and vertical radius, the given
+    ''' number of times. Colours are left alone.
+    ''' </summary>
+    Public Sub Filter_BlurAlpha(ByVal radiusX As Integer, ByVal radiusY As Integer, ByVal iterations As Integer)
+      Dim bytes = ReadPixels()
+      Dim alpha(m_W - 1, m_H - 1) As Double
+      For y As Integer = 0 To m_H - 1
+        For x As Integer = 0 To m_W - 1
+          alpha(x, y) = bytes(m_data.Stride * y + 4 * x + 3)
+        Next
+      Next
+      For n As Integer = 1 To iterations
+        alpha = BoxAverage(alpha, radiusX, 0)
+        alpha = BoxAverage(alpha, 0, radiusY)
+      Next
+      For y As Integer = 0 To m_H - 1
+        For x As Integer = 0 To m_W - 1
+          bytes(m_data.Stride * y + 4 * x + 3) = CByte(Math.Max(0, Math.Min(255, Convert.ToInt32(alpha(x, y)))))
+        Next
+      Next
+      WritePixels(bytes)
+    End Sub
+
+    ''' <summary>Averages every value with its neighbours within the radius; the edges average fewer.</summary>
+    Private Function BoxAverage(ByVal values As Double(,), ByVal rx As Integer, ByVal ry As Integer) As Double(,)
+      Dim result(m_W - 1, m_H - 1) As Double
+      For y As Integer = 0 To m_H - 1
+        For x As Integer = 0 To m_W - 1
+          Dim sum As Double = 0
+          Dim count As Integer = 0
+          For j As Integer = Math.Max(0, y - ry) To Math.Min(m_H - 1, y + ry)
+            For i As Integer = Math.Max(0, x - rx) To Math.Min(m_W - 1, x + rx)
+              sum += values(i, j)
+              count += 1
+            Next
+          Next
+          result(x, y) = sum / count
+        Next
+      Next
+      Return result
+    End Function
 
 #End Region
 

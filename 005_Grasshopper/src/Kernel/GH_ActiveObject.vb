@@ -289,6 +289,19 @@ Namespace Grasshopper.Kernel
                 End If
             End If
         End Sub
+        ''' <summary>Inserts the runtime warnings and errors items.</summary>
+        Protected Sub Menu_AppendRuntimeMessages(ByVal iMenu As ToolStripDropDown)
+            Menu_AppendWarningsAndErrors(iMenu)
+        End Sub
+        ''' <summary>Inserts the "Enabled" item, which toggles the Locked state.</summary>
+        Protected Sub Menu_AppendEnableItem(ByVal iMenu As ToolStripDropDown)
+            GH_DocumentObject.Menu_AppendGenericMenuItem(iMenu, "Enabled", AddressOf Menu_EnableItemClicked, Nothing, Nothing, True, Not Me.Locked)
+        End Sub
+        Private Sub Menu_EnableItemClicked(ByVal sender As Object, ByVal e As EventArgs)
+            Me.RecordUndoEvent(If(Me.Locked, "Enable", "Disable"), New Undo.Actions.GH_LockedAction(Me))
+            Me.Locked = Not Me.Locked
+            Me.ExpireSolution(True)
+        End Sub
         ''' <summary>Invoke this method to insert the "PreviewGeometry" item 
         ''' into the instance creation menu of this "active" object.</summary>
         ''' <param name="iMenu"></param>
@@ -324,10 +337,10 @@ Namespace Grasshopper.Kernel
             ' untouched.
             If (rc = System.Windows.Forms.DialogResult.OK) Then
                 ' The target is whichever document is active when the dialog closes.
-                Dim doc As MRhinoDoc = RhUtil.RhinoApp.ActiveDoc
-                Me.BakeGeometry(doc, attribEditor.GetAttributes)
+                Dim doc As Rhino.RhinoDoc = Rhino.RhinoDoc.ActiveDoc
+                Me.BakeGeometry(doc, attribEditor.GetAttributes, New List(Of Guid))
                 ' Regenerates the document so the baked objects appear.
-                doc.Regen()
+                doc.Views.Redraw()
             End If
         End Sub
 #End Region 'Instance menu creation

@@ -1299,6 +1299,16 @@ Namespace Grasshopper.Kernel
                 RegisterParam(iParam, name, nickname, description, access)
                 Return ParamCount - 1
             End Function
+            Public Function AddPathParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_StructurePath()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddGroupParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Group()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
         End Class
         ''' <summary>
         ''' Output params get no access mode or default data here; access stays at each param type's
@@ -1592,6 +1602,18 @@ Namespace Grasshopper.Kernel
             End Function
             Public Function AddFieldParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
                 Dim iParam As New Param_Field()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddPathParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_StructurePath()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddGroupParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Group()
                 RegisterParam(iParam, name, nickname, description)
                 iParam.Access = access
                 Return ParamCount - 1

@@ -31,7 +31,7 @@ Public NotInheritable Class GH_ComponentServer
   ''' The id of the library an assembly is: its Guid attribute, else one derived from its location.
   ''' </summary>
   Public Shared Function Assembly2Guid(ByVal assembly As Assembly) As Guid
-    Dim attribute As Runtime.InteropServices.GuidAttribute = assembly.GetCustomAttribute(Of Runtime.InteropServices.GuidAttribute)()
+    Dim attribute As System.Runtime.InteropServices.GuidAttribute = assembly.GetCustomAttribute(Of System.Runtime.InteropServices.GuidAttribute)()
     Dim parsed As Guid
     If attribute IsNot Nothing AndAlso Guid.TryParse(attribute.Value, parsed) Then Return parsed
     Return String2Guid(assembly.Location)
@@ -42,7 +42,7 @@ Public NotInheritable Class GH_ComponentServer
   Public Shared Function String2Guid(ByVal text As String) As Guid
     If String.IsNullOrEmpty(text) Then Return Guid.Empty
     Using md5 As Security.Cryptography.MD5 = Security.Cryptography.MD5.Create()
-      Return New Guid(md5.ComputeHash(Text.Encoding.UTF8.GetBytes(text.ToUpperInvariant())))
+      Return New Guid(md5.ComputeHash(Encoding.UTF8.GetBytes(text.ToUpperInvariant())))
     End Using
   End Function
 #End Region

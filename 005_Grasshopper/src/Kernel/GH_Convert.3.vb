@@ -617,6 +617,7 @@ Namespace Grasshopper.Kernel
     End Function
 #End Region
 
+#If MODEL_CONTENT Then
 #Region "Rhino.Geometry.Hatch"
     Public Shared Function ToHatch_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.Hatch) As Boolean
       Return ToGeometryBase_Primary(Of Rhino.Geometry.Hatch, GH_Hatch)(data, rc)
@@ -651,7 +652,6 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToAnnotationBase_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.AnnotationBase) As Boolean
       Return ToGeometryBase_Primary(Of Rhino.Geometry.AnnotationBase, GH_AnnotationBase)(data, rc)
     End Function
-#If MODEL_CONTENT Then
     ''' <summary>
     ''' The caller must pass both the exact geometry type R and its exact wrapper type G. Derived
     ''' types match neither check.
@@ -666,7 +666,6 @@ Namespace Grasshopper.Kernel
 
       Return False
     End Function
-#End If
 #End Region
 
 #Region "Rhino.Geometry.ClippingPlaneSurface"
@@ -674,6 +673,7 @@ Namespace Grasshopper.Kernel
       Return ToGeometryBase_Primary(Of Rhino.Geometry.ClippingPlaneSurface, GH_ClippingPlane)(data, rc)
     End Function
 #End Region
+#End If
 
 #Region "Rhino.Geometry.GeometryBase"
     ''' <summary>

@@ -58,7 +58,7 @@ Namespace Grasshopper.Kernel
           Return True
 
         Case GH_TypeLib.id_gh_surface
-          Dim srf As Surface = CType(data, GH_Surface).Value
+          Dim srf As Brep = CType(data, GH_Surface).Value
           If Not srf.TryGetExtrusion(rc) Then Exit Select
           Return True
 

@@ -193,6 +193,7 @@ Namespace Grasshopper.Kernel
 			Return False
 		End Function
 #End Region
+#If MODEL_CONTENT Then
 #Region "ToHatch"
 		''' <summary>
 		''' Attempts to cast or parse an object to an Hatch.
@@ -354,6 +355,7 @@ Namespace Grasshopper.Kernel
 			Return False
 		End Function
 #End Region
+#End If
 
 #Region "expressions"
 		''' <summary>
@@ -377,7 +379,7 @@ Namespace Grasshopper.Kernel
 						Dim vv As Expressions.GH_Variant = ParseExpression(v._String, True)
 						' If the inner text yields nothing or throws, the outer string result is
 						' kept.
-						If vv.Type = Expressions.GH_VariantType.none Then Return v
+						If vv.Type = Expressions.GH_VariantType.[null] Then Return v
 						Return vv
 					Catch ex As Exception
 						Return v

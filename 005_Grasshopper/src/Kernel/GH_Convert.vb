@@ -867,6 +867,47 @@ Namespace Grasshopper.Kernel
       If obj Is Nothing Then Return False
       Return ToBrep(obj.Geometry, brep, GH_Conversion.Both)
     End Function
+    Public Shared Function GetPointFromDocument(ByVal doc As Rhino.RhinoDoc, ByVal id As Guid, ByRef pt As Point3d) As Boolean
+      If doc Is Nothing Then Return False
+      Dim obj As Rhino.DocObjects.RhinoObject = doc.Objects.FindId(id)
+      If obj Is Nothing Then Return False
+      Return ToPoint3d(obj.Geometry, pt, GH_Conversion.Both)
+    End Function
+    Public Shared Function GetCurveFromDocument(ByVal doc As Rhino.RhinoDoc, ByVal id As Guid, ByRef curve As Curve) As Boolean
+      If doc Is Nothing Then Return False
+      Dim obj As Rhino.DocObjects.RhinoObject = doc.Objects.FindId(id)
+      If obj Is Nothing Then Return False
+      Return ToCurve(obj.Geometry, curve, GH_Conversion.Both)
+    End Function
+    Public Shared Function GetSurfaceFromDocument(ByVal doc As Rhino.RhinoDoc, ByVal id As Guid, ByRef surface As Surface) As Boolean
+      If doc Is Nothing Then Return False
+      Dim obj As Rhino.DocObjects.RhinoObject = doc.Objects.FindId(id)
+      If obj Is Nothing Then Return False
+      Return ToSurface(obj.Geometry, surface, GH_Conversion.Both)
+    End Function
+    Public Shared Function GetExtrusionFromDocument(ByVal doc As Rhino.RhinoDoc, ByVal id As Guid, ByRef extrusion As Extrusion) As Boolean
+      If doc Is Nothing Then Return False
+      Dim obj As Rhino.DocObjects.RhinoObject = doc.Objects.FindId(id)
+      If obj Is Nothing Then Return False
+      Return ToExtrusion(obj.Geometry, extrusion, GH_Conversion.Both)
+    End Function
+    Public Shared Function GetSubDFromDocument(ByVal doc As Rhino.RhinoDoc, ByVal id As Guid, ByRef subd As SubD) As Boolean
+      If doc Is Nothing Then Return False
+      Dim obj As Rhino.DocObjects.RhinoObject = doc.Objects.FindId(id)
+      If obj Is Nothing Then Return False
+      Return ToSubD(obj.Geometry, subd, GH_Conversion.Both)
+    End Function
+    ''' <summary>
+    ''' The first object of the active document with the given name (case-insensitive) and type.
+    ''' </summary>
+    Private Shared Function FindRhinoObjectByNameAndType(ByVal name As String, ByVal type As Rhino.DocObjects.ObjectType) As Rhino.DocObjects.RhinoObject
+      Dim doc As Rhino.RhinoDoc = Instances.ActiveRhinoDoc
+      If doc Is Nothing OrElse String.IsNullOrEmpty(name) Then Return Nothing
+      For Each obj As Rhino.DocObjects.RhinoObject In doc.Objects
+        If obj.ObjectType = type AndAlso String.Equals(obj.Name, name, StringComparison.OrdinalIgnoreCase) Then Return obj
+      Next
+      Return Nothing
+    End Function
 #End Region
 
 #Region "text"

@@ -197,6 +197,26 @@ Namespace Grasshopper.Kernel
         Return num_selected
       End Get
     End Property
+    ''' <summary>
+    ''' Aligns and/or distributes the selected objects within the box around them, moving each
+    ''' object's pivot by the shift of its bounds.
+    ''' </summary>
+    Public Sub AlignObjects(ByVal align As GUI.Alignment.GH_Align, ByVal distribute As GUI.Alignment.GH_Distribute)
+      Dim objs As List(Of IGH_DocumentObject) = SelectedObjects()
+      If objs.Count = 0 Then Return
+      Dim boxes As New List(Of RectangleF)(objs.Count)
+      For Each obj As IGH_DocumentObject In objs
+        boxes.Add(obj.Attributes.Bounds)
+      Next
+      Dim solved As List(Of RectangleF) = New GUI.Alignment.GH_Solver(boxes).Solve(align, distribute)
+      For i As Integer = 0 To objs.Count - 1
+        Dim dx As Single = solved(i).X - boxes(i).X
+        Dim dy As Single = solved(i).Y - boxes(i).Y
+        If dx = 0 AndAlso dy = 0 Then Continue For
+        objs(i).Attributes.Pivot = New PointF(objs(i).Attributes.Pivot.X + dx, objs(i).Attributes.Pivot.Y + dy)
+        objs(i).Attributes.ExpireLayout()
+      Next
+    End Sub
     Public ReadOnly Property SelectionTopology As GH_SelectionTopology
       Get
         ' A selection of isolated objects is considered trivially convex. An empty
@@ -425,6 +445,37 @@ Namespace Grasshopper.Kernel
 
       ' Nothing found.
       Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Finds what sits under a canvas point, limited to the kinds in filter: grips first, then
+    ''' object attributes, then groups. Returns Nothing when nothing of those kinds is there.
+    ''' </summary>
+    Public Function RelevantObjectAtPoint(ByVal pt As PointF, ByVal filter As GH_RelevantObjectFilter) As GH_RelevantObjectData
+      Dim data As New GH_RelevantObjectData(pt)
+      Dim inputs As Boolean = (filter And GH_RelevantObjectFilter.InputGrips) <> 0
+      Dim outputs As Boolean = (filter And GH_RelevantObjectFilter.OutputGrips) <> 0
+      If inputs OrElse outputs Then
+        Dim grip As IGH_Attributes = FindAttributeByGrip(pt, False, inputs, outputs, 12)
+        If grip IsNot Nothing Then
+          Dim is_input As Boolean = inputs AndAlso grip.HasInputGrip
+          If is_input AndAlso outputs AndAlso grip.HasOutputGrip Then is_input = Distance(grip.InputGrip, pt) <= Distance(grip.OutputGrip, pt)
+          data.CreateGripData(grip.DocObject, is_input)
+          Return data
+        End If
+      End If
+
+      Dim attr As IGH_Attributes = FindAttribute(pt, False)
+      If attr Is Nothing Then Return Nothing
+      Dim group As GH_Group = TryCast(attr.DocObject, GH_Group)
+      If group IsNot Nothing Then
+        If (filter And GH_RelevantObjectFilter.Groups) = 0 Then Return Nothing
+        data.CreateGroupData(group)
+      Else
+        If (filter And GH_RelevantObjectFilter.Attributes) = 0 Then Return Nothing
+        data.CreateObjectData(attr.DocObject)
+      End If
+      Return data
     End Function
 
     ''' <summary>

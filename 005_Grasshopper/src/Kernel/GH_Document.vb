@@ -996,6 +996,20 @@ Namespace Grasshopper.Kernel
     End Sub
 
     ''' <summary>
+    ''' Gets whether the Escape key is held down right now (long runs check it to stop early).
+    ''' Where the system offers no key state, it is never down.
+    ''' </summary>
+    Public Shared Function IsEscapeKeyDown() As Boolean
+      Try
+        Return GetAsyncKeyState(System.Windows.Forms.Keys.Escape) < 0
+      Catch ex As DllNotFoundException
+        Return False
+      Catch ex As EntryPointNotFoundException
+        Return False
+      End Try
+    End Function
+
+    ''' <summary>
     ''' Gets whether a viewport with these display attributes shows render meshes.
     ''' </summary>
     Public Shared Function IsRenderMeshPipelineViewport(attributes As DisplayPipelineAttributes) As Boolean

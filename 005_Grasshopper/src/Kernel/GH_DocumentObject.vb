@@ -289,6 +289,21 @@ Namespace Grasshopper.Kernel
             Return Menu_AppendGenericCustomItem(menu, control, keydown, enabled, width, lockOnFocus)
         End Function
 
+        ''' <summary>Handles a colour change in a menu colour picker.</summary>
+        Public Delegate Sub ColourEventHandler(ByVal sender As GH_ColourPicker, ByVal e As GUI.Base.GH_ColourPickerEventArgs)
+        ''' <summary>
+        ''' Appends a colour picker showing colour. Changes go to colourChanged, which the picker
+        ''' also keeps in its Tag.
+        ''' </summary>
+        Public Shared Function Menu_AppendColourPicker(ByVal menu As System.Windows.Forms.ToolStripDropDown, ByVal colour As Color, ByVal colourChanged As ColourEventHandler) As GH_ColourPicker
+            Dim picker As New GH_ColourPicker()
+            picker.Colour = colour
+            picker.Tag = colourChanged
+            If colourChanged IsNot Nothing Then AddHandler picker.ColourChanged, Sub(s, e) colourChanged(s, e)
+            Menu_AppendCustomItem(menu, picker)
+            Return picker
+        End Function
+
         ''' <summary>Moves an item to just after the first item whose text is one of the names.</summary>
         Public Shared Function Menu_MoveItem(ByVal item As System.Windows.Forms.ToolStripItem, ByVal ParamArray names() As String) As Boolean
             Return Menu_MoveItem(item, True, names)
@@ -546,6 +561,32 @@ Namespace Grasshopper.Kernel
             End Get
         End Property
 
+        Private m_icon_locked As Bitmap
+        Private m_icon_locked_source As Bitmap
+        ''' <summary>The icon faded to grey, drawn while the object is locked.</summary>
+        Public Overridable ReadOnly Property Icon_24x24_Locked() As Bitmap Implements IGH_DocumentObject.Icon_24x24_Locked
+            Get
+                Dim source As Bitmap = Icon_24x24
+                If source Is Nothing Then Return Nothing
+                If m_icon_locked Is Nothing OrElse m_icon_locked_source IsNot source Then
+                    Dim grey As New Bitmap(source.Width, source.Height, Imaging.PixelFormat.Format32bppArgb)
+                    Dim matrix As New Imaging.ColorMatrix(New Single()() {
+                        New Single() {0.3F, 0.3F, 0.3F, 0, 0},
+                        New Single() {0.59F, 0.59F, 0.59F, 0, 0},
+                        New Single() {0.11F, 0.11F, 0.11F, 0, 0},
+                        New Single() {0, 0, 0, 0.5F, 0},
+                        New Single() {0, 0, 0, 0, 1}})
+                    Using g As Graphics = Graphics.FromImage(grey), attributes As New Imaging.ImageAttributes()
+                        attributes.SetColorMatrix(matrix)
+                        g.DrawImage(source, New Rectangle(0, 0, grey.Width, grey.Height), 0, 0, source.Width, source.Height, GraphicsUnit.Pixel, attributes)
+                    End Using
+                    m_icon_locked = grey
+                    m_icon_locked_source = source
+                End If
+                Return m_icon_locked
+            End Get
+        End Property
+
         Public Property IconDisplayMode() As GH_IconDisplayMode Implements IGH_DocumentObject.IconDisplayMode
             Get
                 ' The default mode is resolved on every read from the shared setting, so changing
@@ -696,6 +737,28 @@ Namespace Grasshopper.Kernel
             ' The read result depends only on the attributes. The result from MyBase.Read is not
             ' taken into account.
             Return Me.Attributes.Read(attreader)
+        End Function
+
+        ''' <summary>
+        ''' A copy of the object: a new instance of its type with its state written and read back,
+        ''' a new instance id, and its pivot moved by the offset. Nothing when it cannot be copied.
+        ''' </summary>
+        Protected Shared Function Duplicate(ByVal obj As IGH_DocumentObject, ByVal offset As Size) As IGH_DocumentObject
+            If obj Is Nothing Then Return Nothing
+            Dim copy As IGH_DocumentObject = TryCast(Activator.CreateInstance(obj.GetType()), IGH_DocumentObject)
+            If copy Is Nothing Then Return Nothing
+            copy.CreateAttributes()
+
+            Dim writer As New GH_IO.Serialization.GH_LooseChunk("Object")
+            If Not obj.Write(writer) Then Return Nothing
+            Dim reader As New GH_IO.Serialization.GH_LooseChunk("Object")
+            If Not reader.Deserialize_Binary(writer.Serialize_Binary()) Then Return Nothing
+            If Not copy.Read(reader) Then Return Nothing
+
+            copy.NewInstanceGuid()
+            copy.Attributes.Pivot = New PointF(copy.Attributes.Pivot.X + offset.Width, copy.Attributes.Pivot.Y + offset.Height)
+            copy.Attributes.ExpireLayout()
+            Return copy
         End Function
 #End Region
 

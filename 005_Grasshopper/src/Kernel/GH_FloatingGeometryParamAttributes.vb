@@ -102,7 +102,7 @@ Namespace Grasshopper.Kernel
       ''' <summary>
       ''' A gumball that edits no item of its own.
       ''' </summary>
-      Protected Sub New()
+      Friend Sub New()
         m_conduit = New Rhino.UI.Gumball.GumballDisplayConduit()
       End Sub
 

@@ -334,6 +334,7 @@ Namespace Grasshopper.Kernel
                     Menu_AppendDisconnectAll(iMenu)
                     Menu_AppendDisconnectIndividual(iMenu)
                     Menu_AppendConnectSources(iMenu)
+                    Menu_AppendConnectRecipients(iMenu)
                     Menu_AppendSeparator(iMenu)
                     Menu_AppendFlattenParameter(iMenu)
                     Menu_AppendSeparator(iMenu)
@@ -341,6 +342,9 @@ Namespace Grasshopper.Kernel
         End Sub
         ''' <summary>Appends items that create and connect typical sources; derived parameters add their own.</summary>
         Protected Friend Overridable Sub Menu_AppendConnectSources(ByVal menu As System.Windows.Forms.ToolStripDropDown)
+        End Sub
+        ''' <summary>Appends items that create and connect typical recipients; derived parameters add their own.</summary>
+        Protected Friend Overridable Sub Menu_AppendConnectRecipients(ByVal menu As System.Windows.Forms.ToolStripDropDown)
         End Sub
         Private Sub Menu_StructureClicked(ByVal sender As Object, ByVal e As System.EventArgs)
             MessageBox.Show(m_data.TopologyDescription(), "GH_Structure<T> Topology", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
@@ -457,6 +461,30 @@ Namespace Grasshopper.Kernel
             AddSource(source)
             Return True
         End Function
+        ''' <summary>
+        ''' Menu handler: creates the object whose id is the clicked item's Tag, places it to the right
+        ''' of this parameter and feeds it from this parameter (its first input, or itself when it is a parameter).
+        ''' </summary>
+        Protected Sub Menu_ConnectOutputClicked(ByVal sender As Object, ByVal e As EventArgs)
+            Dim item As ToolStripItem = TryCast(sender, ToolStripItem)
+            If item Is Nothing OrElse Not TypeOf item.Tag Is Guid Then Return
+            Dim doc As GH_Document = OnPingDocument()
+            If doc Is Nothing OrElse Attributes Is Nothing Then Return
+            Dim obj As IGH_DocumentObject = Instances.ComponentServer.EmitObject(DirectCast(item.Tag, Guid))
+            If obj Is Nothing Then Return
+            Dim recipient As IGH_Param = TryCast(obj, IGH_Param)
+            If recipient Is Nothing AndAlso TypeOf obj Is IGH_Component Then
+                Dim inputs = DirectCast(obj, IGH_Component).Params.Input
+                If inputs.Count > 0 Then recipient = inputs(0)
+            End If
+            If recipient Is Nothing Then Return
+            obj.CreateAttributes()
+            obj.Attributes.Pivot = New PointF(Attributes.Bounds.Right + 120, Attributes.Pivot.Y)
+            obj.Attributes.ExpireLayout()
+            doc.AddObject(obj, False)
+            recipient.AddSource(Me)
+            obj.ExpireSolution(True)
+        End Sub
 #End Region
 #Region "Public Data-Functionality"
 #Region "Geometric Baking"

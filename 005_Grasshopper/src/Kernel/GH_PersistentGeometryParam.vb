@@ -9,6 +9,7 @@ Namespace Grasshopper.Kernel
   ''' <typeparam name="T">Geometry goo type.</typeparam>
   Public MustInherit Class GH_PersistentGeometryParam(Of T As {Class, IGH_GeometricGoo})
     Inherits GH_PersistentParam(Of T)
+    Implements IGH_RemoteIDsAwareObject
 
 #Region "constructors"
     Protected Sub New(nTag As GH_InstanceDescription)
@@ -29,6 +30,16 @@ Namespace Grasshopper.Kernel
     Protected Overrides Function InstantiateT() As T
       If GetType(T).IsAbstract OrElse GetType(T).IsInterface Then Return Nothing
       Return Activator.CreateInstance(Of T)()
+    End Function
+
+    ''' <summary>
+    ''' A change of a host object expires this parameter when one of its items references that object.
+    ''' </summary>
+    Protected Friend Overridable Function RemoteIdExpired(document As Rhino.RhinoDoc, id As Guid, change As GH_RemoteIdChange) As Boolean Implements IGH_RemoteIDsAwareObject.RemoteIdExpired
+      For Each item As T In m_data.AllData(True)
+        If item IsNot Nothing AndAlso item.IsReferencedGeometry AndAlso item.ReferenceID = id Then Return True
+      Next
+      Return False
     End Function
 
     ''' <summary>

@@ -39,9 +39,14 @@ Namespace Grasshopper.Rhinoceros
   <TypeDescription("Model content")>
   Friend Interface IGH_ModelContent
     ReadOnly Property ContentId As String
+    ReadOnly Property Path As ModelContentName
+    ReadOnly Property Notes As String
+    ReadOnly Property Tags As ModelTags
+    Function ToAttributes() As ModelContent.Attributes
 
     ReadOnly Property ContentEnabler As ModelContentEnabler
     Sub GetReferences(references As ISet(Of ModelContentId))
+    Function PushContent(context As PushContentContext, ByRef contentId As String) As Boolean
 
   End Interface
 
@@ -52,6 +57,7 @@ Namespace Grasshopper.Rhinoceros
   Friend Interface IGH_UserTextHolder
     Inherits IGH_Goo
 
+    ReadOnly Property UserText As ModelUserText
     Function SetUserText(userText As ModelUserText) As IGH_UserTextHolder
   End Interface
 

@@ -9,7 +9,7 @@ Namespace Grasshopper.Rhinoceros
 
   Public NotInheritable Class ModelFont
     Inherits GH_Goo(Of Font)
-    Implements IGH_ItemDescription
+    Implements IGH_ItemDescription, IGH_Goo
 
     ''' <summary>
     ''' Hashes the same six fields that Equals compares, so equal values get equal hashes. A null

@@ -101,7 +101,7 @@ Namespace Grasshopper.Rhinoceros
       '
       'Open documents
       '
-      For Each document In RhinoDoc.OpenDocuments(False)
+      For Each document As RhinoDoc In RhinoDoc.OpenDocuments(False)
         ' Called with reference and merge False, so each already open document gets a manifest and
         ' a deferred audit like a plainly opened file.
         OnBeginOpenDocument(document, False, False)

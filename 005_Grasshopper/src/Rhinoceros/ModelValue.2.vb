@@ -147,6 +147,19 @@ Namespace Grasshopper.Rhinoceros
       End Get
     End Property
 
+    ''' <summary>
+    ''' The name shown for this value.
+    ''' </summary>
+    Public MustOverride ReadOnly Property DisplayName As String Implements IGH_ModelData.DisplayName
+    ''' <summary>
+    ''' The value handed to scripts.
+    ''' </summary>
+    Protected Friend Overridable Function ScriptVariable() As Object Implements Kernel.Types.IGH_Goo.ScriptVariable
+      Return Me
+    End Function
+    Protected Friend MustOverride Function Write(writer As GH_IWriter) As Boolean Implements GH_ISerializable.Write
+    Protected Friend MustOverride Function Read(reader As GH_IReader) As Boolean Implements GH_ISerializable.Read
+
 #End Region
 
 #Region "IGH_ModelData Members"

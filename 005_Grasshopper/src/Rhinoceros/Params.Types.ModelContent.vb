@@ -11,7 +11,7 @@ Namespace Grasshopper.Rhinoceros
   <TypeDescription("A Rhino model element")>
   <DebuggerDisplay("{DebuggerDisplay, nq}")>
   Partial Public MustInherit Class ModelContent : Inherits ModelData
-    Implements Params.IGH_ModelContentData, IGH_ModelContent, IGH_InternaliseAwareData, IGH_ItemDescription
+    Implements Params.IGH_ModelContentData, IGH_ModelContent, IGH_ReferencedData, IGH_InternaliseAwareData, IGH_ItemDescription
 
 #Region "IGH_Goo"
     <DebuggerBrowsable(DebuggerBrowsableState.Never)>
@@ -74,6 +74,16 @@ Namespace Grasshopper.Rhinoceros
       End Set
     End Property
 
+    ''' <summary>
+    ''' Text added to the tooltip and to the text of this item by derived content (for example what it casts to); none here.
+    ''' </summary>
+    Protected Overridable Function CastTooltip() As String
+      Return String.Empty
+    End Function
+    Protected Overridable Function CastRepresentation() As String
+      Return String.Empty
+    End Function
+
     Public Overrides Function TooltipString() As String
       Dim result As String = TypeName
       If Not Path.IsDefaultOrEmpty Then
@@ -126,12 +136,12 @@ Namespace Grasshopper.Rhinoceros
 
 #Region "Referenced data"
     Friend Property ReferenceID As Guid
-    Protected ReadOnly Property IsReferencedData As Boolean
+    Protected ReadOnly Property IsReferencedData As Boolean Implements IGH_ReferencedData.IsReferencedData
       Get
         Return ReferenceID <> Nothing
       End Get
     End Property
-    Protected ReadOnly Property IsReferencedDataLoaded As Boolean
+    Protected ReadOnly Property IsReferencedDataLoaded As Boolean Implements IGH_ReferencedData.IsReferencedDataLoaded
       Get
         ' UnloadReferencedData puts back DefaultAttributes, so the loaded state is read from
         ' IsDefault rather than from a separate flag.
@@ -204,12 +214,38 @@ Namespace Grasshopper.Rhinoceros
       End Get
     End Property
 
-    Friend ReadOnly Property ContentId As String Implements Params.IGH_ModelContentData.ContentId
+    Friend ReadOnly Property ContentId As String Implements Params.IGH_ModelContentData.ContentId, IGH_ModelContent.ContentId
       Get
         Dim currentId = Me.Id
         Return If(currentId.HasValue, currentId.GetValueOrDefault.ToString(), Nothing)
       End Get
     End Property
+
+    ''' <summary>
+    ''' The enabler that moves this kind of content between the model and Grasshopper.
+    ''' </summary>
+    Friend MustOverride ReadOnly Property ContentEnabler As ModelContentEnabler Implements IGH_ModelContent.ContentEnabler
+
+    ''' <summary>
+    ''' Adds the ids of the model content this item needs in the model, its own included.
+    ''' </summary>
+    Friend Overridable Sub GetReferences(references As ISet(Of ModelContentId)) Implements IGH_ModelContent.GetReferences
+      If Attribs.RuntimeId.HasValue Then references.Add(Attribs.RuntimeId.Value)
+    End Sub
+
+    ''' <summary>
+    ''' Writes this content to the context's target document through its enabler; contentId gets its id there.
+    ''' </summary>
+    Friend Function PushContent(context As PushContentContext, ByRef contentId As String) As Boolean Implements IGH_ModelContent.PushContent
+      Return ContentEnabler.PushContent(Me, context, contentId)
+    End Function
+
+    ''' <summary>
+    ''' Loads the data of the document content this item references, from document (the active one when Nothing).
+    ''' </summary>
+    Friend Function PullReference(document As RhinoDoc) As Boolean
+      Return ContentEnabler.PullReference(Me, If(document, Instances.ActiveRhinoDoc))
+    End Function
 #End Region
 
 #Region "Creation & comparison"
@@ -378,6 +414,11 @@ Namespace Grasshopper.Rhinoceros
 #End Region
 
 #Region "Model Content Serialization"
+    ''' <summary>
+    ''' Key of the dictionary, in the user dictionary of a model component, that holds the notes and tags of its content.
+    ''' </summary>
+    Friend Const UserDictionaryKey As String = "Grasshopper.ModelContent"
+
     Friend Shared Function ExtendedAttributesEquals(ByVal left As ArchivableDictionary, ByVal right As ArchivableDictionary) As Boolean
       Dim leftd As ArchivableDictionary = Nothing
       left.TryGetDictionary(UserDictionaryKey, leftd)
@@ -490,7 +531,7 @@ Namespace Grasshopper.Rhinoceros
       End Get
     End Property
 
-    Private _Path As ModelContentName
+    Friend _Path As ModelContentName
     Public Property Path As ModelContentName
       Get
         Return _Path

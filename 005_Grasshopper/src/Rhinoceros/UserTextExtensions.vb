@@ -27,6 +27,7 @@ Namespace Grasshopper.Rhinoceros
     ''' <summary>
     ''' Escape a string such that it can be used as a string literal including quotes.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Friend Function ToStringLiteral(input As String) As String
       ' The capacity is only a first guess. Escapes make the result longer, and the builder grows
       ' as needed.

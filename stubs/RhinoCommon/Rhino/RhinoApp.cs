@@ -12,6 +12,8 @@ namespace Rhino
     internal static Func<string> LineSource = Console.ReadLine;
 
     /// <summary>True when the host runs with no windows (no display to open them on).</summary>
+    /// <summary>True when the host runs a script without a user (no dialogs): off unless the host is started so.</summary>
+    public static bool IsRunningBatchMode { get; internal set; }
     public static bool IsRunningHeadless => string.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY"));
 
     /// <summary>Whether the user allows the host to use the internet (the options setting; allowed by default).</summary>
@@ -19,6 +21,8 @@ namespace Rhino
     /// <summary>The host's version.</summary>
     public static Version Version => typeof(RhinoApp).Assembly.GetName().Version;
     public static int ExeVersion => Version.Major;
+    /// <summary>The source revision the host was built from: the stand-in is built from no tracked revision, so it is empty.</summary>
+    public static string VersionControlRevision => string.Empty;
     public static int ExeServiceRelease => Version.Minor;
     public static string SchemeName => "Default";
     /// <summary>The stand-in host shows no main window.</summary>

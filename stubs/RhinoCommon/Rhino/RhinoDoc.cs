@@ -83,7 +83,15 @@ namespace Rhino
 
     /// <summary>Writes the document to a file through the export plug-in for the file's extension.</summary>
     public bool Export(string filePath) { return WriteFile(filePath, new FileIO.FileWriteOptions()); }
-    public bool WriteFile(string path, FileIO.FileWriteOptions options) { return PlugIns.FileExportPlugIn.WriteDocument(this, path, options); }
+    public bool WriteFile(string path, FileIO.FileWriteOptions options)
+    {
+      BeginSaveDocument?.Invoke(this, new DocumentSaveEventArgs(this, path, options != null && options.WriteSelectedObjectsOnly));
+      var rc = PlugIns.FileExportPlugIn.WriteDocument(this, path, options);
+      EndSaveDocument?.Invoke(this, new DocumentSaveEventArgs(this, path, options != null && options.WriteSelectedObjectsOnly));
+      return rc;
+    }
+    public static event System.EventHandler<DocumentSaveEventArgs> BeginSaveDocument;
+    public static event System.EventHandler<DocumentSaveEventArgs> EndSaveDocument;
     /// <summary>Exports with the options of the export: through the loaded export plug-in that offers the extension, else, for STL, through the stand-in's own writer.</summary>
     public bool Export(string filePath, Collections.ArchivableDictionary options)
     {
@@ -116,6 +124,23 @@ namespace Rhino
       if (modelUnits) { ModelUnitSystem = UnitSystem.CustomUnits; if (scale && metersPerCustomUnit > 0) ScaleObjects(oldMeters / metersPerCustomUnit); }
       else PageUnitSystem = UnitSystem.CustomUnits;
     }
+    /// <summary>True when the model (or page) unit is a metric one; a custom unit counts as metric when it is a power of ten of a meter.</summary>
+    public bool IsMetricUnitSystem(bool modelUnits)
+    {
+      var units = modelUnits ? ModelUnitSystem : PageUnitSystem;
+      switch (units)
+      {
+        case UnitSystem.Angstroms: case UnitSystem.Nanometers: case UnitSystem.Microns: case UnitSystem.Millimeters:
+        case UnitSystem.Centimeters: case UnitSystem.Decimeters: case UnitSystem.Meters: case UnitSystem.Dekameters:
+        case UnitSystem.Hectometers: case UnitSystem.Kilometers: case UnitSystem.Megameters: case UnitSystem.Gigameters:
+          return true;
+        case UnitSystem.CustomUnits:
+          double e = System.Math.Log10(m_custom_meters[modelUnits ? 0 : 1]);
+          return System.Math.Abs(e - System.Math.Round(e)) < 1e-9;
+        default:
+          return false;
+      }
+    }
     double ModelMetersPerUnit => ModelUnitSystem == UnitSystem.CustomUnits ? m_custom_meters[0] : RhinoMath.MetersPerUnit(ModelUnitSystem);
     void ScaleObjects(double factor)
     {
@@ -131,6 +156,14 @@ namespace Rhino
       if (scale) ScaleObjects(factor);
     }
     public void AdjustPageUnitSystem(UnitSystem newUnitSystem, bool scale) { PageUnitSystem = newUnitSystem; }
+    public LengthUnit PageUnits => LengthUnit.FromKnownUnitSystem(PageUnitSystem);
+    /// <summary>The image files the document's textures use (full paths as stored); with onlyMissing, those not found on disk.</summary>
+    public string[] GetEmbeddedFilesList(bool onlyMissing)
+    {
+      return System.Linq.Enumerable.ToArray(System.Linq.Enumerable.Where(
+        System.Linq.Enumerable.Distinct(System.Linq.Enumerable.Where(System.Linq.Enumerable.Select(RenderTextures, t => t.Filename), f => !string.IsNullOrEmpty(f)), System.StringComparer.OrdinalIgnoreCase),
+        f => !onlyMissing || string.IsNullOrEmpty(Render.Utilities.FindFile(this, f))));
+    }
     public LengthUnit ModelUnits => ModelUnitSystem == UnitSystem.CustomUnits ? LengthUnit.FromCustomUnitSystem(m_custom_unit_names[0], m_custom_meters[0], UnitSystem.Meters) : LengthUnit.FromKnownUnitSystem(ModelUnitSystem);
     public string GetUnitSystemName(bool modelUnits, bool capitalize, bool singular, bool abbreviate)
     {
@@ -219,7 +252,7 @@ namespace Rhino
     public static event System.EventHandler<DocObjects.RhinoAfterTransformObjectsEventArgs> AfterTransformObjects;
     public static event System.EventHandler<DocumentOpenEventArgs> BeginOpenDocument;
     public static event System.EventHandler<DocumentOpenEventArgs> EndOpenDocument;
-    public static event System.EventHandler<DocumentEventArgs> EndOpenDocumentInitialViewUpdate;
+    public static event System.EventHandler<DocumentOpenEventArgs> EndOpenDocumentInitialViewUpdate;
     public UnitSystem PageUnitSystem { get; set; } = UnitSystem.Millimeters;
     public double ModelAbsoluteTolerance { get; set; } = 0.001;
     public double ModelRelativeTolerance { get; set; } = 0.01;

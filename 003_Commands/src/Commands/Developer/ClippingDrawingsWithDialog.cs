@@ -314,7 +314,7 @@ namespace Commands.Commands.Developer {
                     SectionToolsCall.SetAnnotations(rhObj, data.AddAnnotations);
                     SectionToolsCall.SetAnnotationTypes(rhObj, data.AnnotationTypes);
                     SectionToolsCall.SetPlacementPoint(rhObj, placeCenter);
-                    SectionToolsCall.UpdateLayout(rhObj, forceRedraw:true);
+                    SectionToolsCall.UpdateLayout(rhObj, update: true);
                     var blockId = SectionToolsCall.GetBlockId(rhObj);
                     if (blockId != Guid.Empty)
                     {

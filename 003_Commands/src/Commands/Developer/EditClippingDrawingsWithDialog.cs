@@ -255,7 +255,7 @@ namespace Commands.Commands.Developer
             // Otherwise just update labels if they changed
             else if (labelType != data.LabelType || showLabel != data.ShowLabel)
             {
-                SectionToolsCall.UpdateLabels(objRef, showMessage: true);
+                SectionToolsCall.UpdateLabels(objRef, update: true);
             }
 
             return Result.Success;

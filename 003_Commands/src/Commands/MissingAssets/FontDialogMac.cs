@@ -198,7 +198,7 @@ namespace Commands.Commands.MissingAssets
 
     void DisplayData()
     {
-      UpdatePreview(Fonts.Serif(18, FontStyle.Bold));
+      UpdatePreview(Eto.Drawing.Fonts.Serif(18, FontStyle.Bold));
     }
 
     void EnableDisableControls()
@@ -214,7 +214,7 @@ namespace Commands.Commands.MissingAssets
       m_fontList = new ListBox { Size = new Size(300, 180) };
       
       // ToDictionary throws if two available families report the same Name.
-      var lookup = Fonts.AvailableFontFamilies.ToDictionary(r => r.Name);
+      var lookup = Eto.Drawing.Fonts.AvailableFontFamilies.ToDictionary(r => r.Name);
       Func<FontFamily, string> getName = (ff) =>
       {
         var s = ff.Name;

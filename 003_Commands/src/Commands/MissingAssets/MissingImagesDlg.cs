@@ -1236,7 +1236,7 @@ namespace Commands.Commands.MissingAssets
       if (!string.IsNullOrEmpty(resource))
       {
         m_icon.Image = DrawingUtilities.IconFromResource("Rhino.UI.Resources." + resource, new System.Drawing.Size(24, 24),
-          typeof(Rhino.Resources.Assets).Assembly).ToEto(false);
+          typeof(Rhino.Resources.Assets.Rhino.Eto.Icons).Assembly).ToEto(false);
       }
       else
         m_icon.Image = null;

@@ -4,6 +4,7 @@ using Rhino.Commands;
 using Rhino.UI;
 using Rhino.UI.DialogPanels;
 using Commands.UI;
+using Commands.ViewModels;
 
 namespace Commands.Commands.TestCommands
 {

@@ -38,7 +38,7 @@ namespace Commands.Commands.ViewCaptureCommand
       var viewDropDown = new DropDown();
       // The view list comes from ViewsNames and the choice is kept as ViewIndex, so the index must
       // match the position in that list.
-      viewDropDown.BindDataContext<ViewCaptureProperties>(c => c.DataStore, m => m.ViewsNames);
+      viewDropDown.BindDataContext(c => c.DataStore, (ViewCaptureProperties m) => m.ViewsNames);
       viewDropDown.SelectedIndexBinding.BindDataContext<ViewCaptureProperties>(m => m.ViewIndex);
 
       var resolutionDropDown = new EnumDropDown<Resolutions>

@@ -73,7 +73,7 @@ namespace Commands.Commands.ViewCaptureCommand
       // Size is taken from the viewport when the source is ActiveViewport, or on the first
       // scripted run of this command instance; later scripted runs keep the size saved in
       // settings.
-      if (model.ResolutionSource == Resolutions.ActiveViewport || mode == RunMode.Scripted && !scripted_res_set)
+      if (model.ResolutionSource == Resolutions.Viewport || mode == RunMode.Scripted && !scripted_res_set)
       {
         // Running in scripted mode, it must use the current viewport size by default
         if (mode == RunMode.Scripted)
@@ -297,7 +297,8 @@ namespace Commands.Commands.ViewCaptureCommand
         OptionInteger passes = new OptionInteger(model.Passes, true, 1);
         int idx_passes = gs.AddOptionInteger(Localization.LocalizeCommandOptionName("NumberOfPasses", 1124), ref passes);
         GetResult res = gs.Get();
-        rc = gs.CommandResult();
+        // Enter (nothing typed) is the capture the prompt asks for.
+        rc = res == GetResult.Nothing ? Result.Success : gs.CommandResult();
         if (rc != Result.Success || GetResult.Option != res || gs.Option() == null)
         {
           break;

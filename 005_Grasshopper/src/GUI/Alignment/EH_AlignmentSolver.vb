@@ -10,7 +10,7 @@ Namespace Grasshopper.GUI.Alignment
   ''' Aligns or evenly spaces rectangles inside a region. Results come back in the same order as the
   ''' input boxes.
   ''' </summary>
-  Public Class EH_AlignmentSolver
+  Public Class GH_Solver
 
     Protected m_boxes As New List(Of RectangleF)
     Protected m_region As RectangleF
@@ -67,22 +67,22 @@ Namespace Grasshopper.GUI.Alignment
     ''' Alignment runs first and distribution then works on the aligned boxes. With both set to
     ''' None, or fewer than two boxes for distribution alone, the returned list is m_boxes itself.
     ''' </summary>
-    Public Function Solve(ByVal align As EH_Align, ByVal distribute As EH_Distribute) As List(Of RectangleF)
+    Public Function Solve(ByVal align As GH_Align, ByVal distribute As GH_Distribute) As List(Of RectangleF)
       Dim bLst As List(Of RectangleF) = m_boxes
       'Align
       Select Case align
-        Case EH_Align.Left : bLst = Align_Left(m_region, bLst)
-        Case EH_Align.Top : bLst = Align_Top(m_region, bLst)
-        Case EH_Align.Right : bLst = Align_Right(m_region, bLst)
-        Case EH_Align.Bottom : bLst = Align_Bottom(m_region, bLst)
-        Case EH_Align.Horizontal : bLst = Align_Horizontal(m_region, bLst)
-        Case EH_Align.Vertical : bLst = Align_Vertical(m_region, bLst)
+        Case GH_Align.Left : bLst = Align_Left(m_region, bLst)
+        Case GH_Align.Top : bLst = Align_Top(m_region, bLst)
+        Case GH_Align.Right : bLst = Align_Right(m_region, bLst)
+        Case GH_Align.Bottom : bLst = Align_Bottom(m_region, bLst)
+        Case GH_Align.Horizontal : bLst = Align_Horizontal(m_region, bLst)
+        Case GH_Align.Vertical : bLst = Align_Vertical(m_region, bLst)
       End Select
 
       'Distribute
       Select Case distribute
-        Case EH_Distribute.Vertical : bLst = Distribute_Vertical(m_region, bLst)
-        Case EH_Distribute.Horizontal : bLst = Distribute_Horizontal(m_region, bLst)
+        Case GH_Distribute.Vertical : bLst = Distribute_Vertical(m_region, bLst)
+        Case GH_Distribute.Horizontal : bLst = Distribute_Horizontal(m_region, bLst)
       End Select
       Return (bLst)
     End Function

@@ -388,7 +388,7 @@ Namespace Grasshopper.GUI.Base
                 token += "X"
               End If
 
-              Dim tokenSize As Size = GH_FontServer.MeasureString(token, Font)
+              Dim tokenSize As Size = Size.Ceiling(GH_FontServer.MeasureString(token, Font))
               m_gripWidth = Math.Max(m_gripWidth, tokenSize.Width)
             Next
             ' 4 px of margin around the widest text.

@@ -468,9 +468,9 @@ Namespace Grasshopper.GUI.Canvas
             If objs.Count = 0 Then Return Nothing
 
             'Calculate bounding box elements
-            Dim total_bounds As RectangleF = objs(0).Attributes.BoundingBox
+            Dim total_bounds As RectangleF = objs(0).Attributes.Bounds
             For i As Integer = 1 To objs.Count - 1
-                total_bounds = RectangleF.Union(total_bounds, objs(i).Attributes.BoundingBox)
+                total_bounds = RectangleF.Union(total_bounds, objs(i).Attributes.Bounds)
             Next
 
             ' The bounds are scaled into zoomed pixel space. Example: (10, 20, 300, 200) at zoom 2
@@ -999,6 +999,15 @@ check_mesh_data:
             Return InstantiateNewObject(Instances.ComponentServer.EmitObject(uuid), at, bUpdate)
         End Function
 
+        ''' <summary>
+        ''' Places the object like the overload without a code, after handing the init code to an
+        ''' object that takes one.
+        ''' </summary>
+        Public Function InstantiateNewObject(ByVal obj As IGH_DocumentObject, ByVal initCode As String, ByVal at As PointF, ByVal bUpdate As Boolean) As Boolean
+            If (TypeOf obj Is IGH_InitCodeAware) Then DirectCast(obj, IGH_InitCodeAware).SetInitCode(initCode)
+            Return InstantiateNewObject(obj, at, bUpdate)
+        End Function
+
         Public Function InstantiateNewObject(ByVal obj As IGH_DocumentObject, ByVal at As PointF, ByVal bUpdate As Boolean) As Boolean
             Try
                 If (obj Is Nothing) Then Return False
@@ -1414,7 +1423,7 @@ drag_behaviour:
             For Each w As IGH_Widget In m_Widgets
                 If (Not w.Visible) Then Continue For
                 ' Unlike mouse-down, move events reach only widgets that contain the point.
-                If (Not w.Contains(e.CanvasLocation)) Then Continue For
+                If (Not w.Contains(e.ControlLocation, e.CanvasLocation)) Then Continue For
 
                 Select Case (w.RespondToMouseMove(Me, e))
                     Case GH_ObjectResponse.Ignore
@@ -1526,7 +1535,7 @@ drag_behaviour:
         Private Function DoubleClick_InactiveWidget(ByVal e As GH_CanvasMouseEvent) As Boolean
             For Each w As IGH_Widget In m_Widgets
                 If (Not w.Visible) Then Continue For
-                If (Not w.Contains(e.CanvasLocation)) Then Continue For
+                If (Not w.Contains(e.ControlLocation, e.CanvasLocation)) Then Continue For
 
                 Select Case (w.RespondToMouseDoubleClick(Me, e))
                     Case GH_ObjectResponse.Ignore

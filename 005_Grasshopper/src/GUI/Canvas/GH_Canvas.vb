@@ -233,5 +233,26 @@ Namespace Grasshopper.GUI.Canvas
       If m_autoPan IsNot Nothing Then m_autoPan.Enabled = False
     End Sub
 #End Region
+
+#Region "Recent file panels"
+    Private m_mruPanelsVisible As Boolean = True
+
+    ''' <summary>Whether the recent file panels may show on this canvas.</summary>
+    Public ReadOnly Property MRUPanelsVisible As Boolean
+      Get
+        Return m_mruPanelsVisible
+      End Get
+    End Property
+
+    Public Sub ShowMRUPanels()
+      m_mruPanelsVisible = True
+      Regen()
+    End Sub
+
+    Public Sub HideMRUPanels()
+      m_mruPanelsVisible = False
+      Regen()
+    End Sub
+#End Region
   End Class
 End Namespace

@@ -229,9 +229,9 @@ Namespace Grasshopper.GUI.Canvas
       End Using
     End Sub
 
-    ''' <summary>Draws a message in a small band below the capsule.</summary>
-    Public Sub RenderMessage(ByVal G As Graphics, ByVal message As String, ByVal style As GH_PaletteStyle)
-      If String.IsNullOrEmpty(message) Then Return
+    ''' <summary>Draws a message in a small band below the capsule and returns that band.</summary>
+    Public Function RenderMessage(ByVal G As Graphics, ByVal message As String, ByVal style As GH_PaletteStyle) As Rectangle
+      If String.IsNullOrEmpty(message) Then Return Rectangle.Empty
       Dim box As Rectangle = m_capsule.Box
       Dim font As Font = GH_FontServer.StandardAdjusted
       Dim size As SizeF = G.MeasureString(message, font)
@@ -241,7 +241,8 @@ Namespace Grasshopper.GUI.Canvas
         G.DrawPath(edge, path)
         G.DrawString(message, font, text, band.X + 2, band.Y + 1)
       End Using
-    End Sub
+      Return Rectangle.Ceiling(band)
+    End Function
 
     ''' <summary>Draws count dots in the middle of the left and right edges.</summary>
     Public Sub RenderBoundaryDots(ByVal G As Graphics, ByVal count As Integer, ByVal style As GH_PaletteStyle)

@@ -34,6 +34,13 @@ Namespace Grasshopper.GUI.Canvas
     End Sub
 
 #Region "Helper methods"
+    ''' <summary>Whether wires show the kind of data they carry (the Canvas:FancyWires setting).</summary>
+    Public Shared ReadOnly Property FancyWires As Boolean
+      Get
+        Return CentralSettings.CanvasFancyWires
+      End Get
+    End Property
+
     Public Shared Function DetermineWireType(ByVal target As IGH_Structure) As GH_WireType
       ' A null or empty structure, or a single branch with no items, yields null. One item yields
       ' item, several items in one branch yield list, and more than one path yields tree.

@@ -629,6 +629,7 @@ Namespace Grasshopper.Kernel
     DataMatching = 11
     DataMapping = 12
     Options = 13
+    CloseChain = 14
     ''' <summary>
     ''' Integer.MaxValue keeps Custom clear of any numbered event type added after Options.
     ''' </summary>
@@ -1324,6 +1325,7 @@ Namespace Grasshopper.Kernel
     ReadOnly Property Exposure As GH_Exposure
     ReadOnly Property Obsolete As Boolean
     ReadOnly Property Icon_24x24 As Bitmap
+    ReadOnly Property Icon_24x24_Locked As Bitmap
     Property IconDisplayMode As GH_IconDisplayMode
 
     Event ObjectChanged As ObjectChangedEventHandler

@@ -16,6 +16,14 @@ Namespace Grasshopper.GUI.RemotePanel
 
 #End Region
 
+#Region " Constructors "
+
+        Protected Sub New(ByVal frontend As IGH_ParentControl)
+            m_frontend = frontend
+        End Sub
+
+#End Region
+
 #Region " Properties "
 
         ''' <summary>

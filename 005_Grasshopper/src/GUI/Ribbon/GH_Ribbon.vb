@@ -11,6 +11,8 @@ Namespace Grasshopper.GUI.Ribbon
 
     Private ReadOnly m_tabs As New List(Of GH_RibbonTab)
     Private m_active_object As IGH_RibbonInteractiveObject
+    ''' <summary>The item under the mouse; Nothing while a button is held or no item is hit.</summary>
+    Private m_focus_item As GH_RibbonItem
     Private m_tooltipDelay As Integer = 350
     Private WithEvents m_tooltip As New GH_TooltipComponent()
 
@@ -197,6 +199,15 @@ Namespace Grasshopper.GUI.Ribbon
     Protected Overrides Sub OnMouseMove(ByVal e As MouseEventArgs)
       MyBase.OnMouseMove(e)
       Dispatch(e, Function(o, a) o.MouseMove(Me, a))
+      If Not IsActiveObject AndAlso DetermineFocusItem(e) Then Invalidate()
+    End Sub
+
+    Protected Overrides Sub OnMouseLeave(ByVal e As EventArgs)
+      MyBase.OnMouseLeave(e)
+      If m_focus_item IsNot Nothing Then
+        m_focus_item = Nothing
+        Refresh()
+      End If
     End Sub
 
     Protected Overrides Sub OnMouseUp(ByVal e As MouseEventArgs)
@@ -230,6 +241,43 @@ Namespace Grasshopper.GUI.Ribbon
       If IsActiveObject Then Return
       Dim tab As GH_RibbonTab = ActiveTab
       If tab IsNot Nothing Then tab.DisplayTooltip(e)
+    End Sub
+#End Region
+
+#Region "Focus"
+    ''' <summary>Finds the visible item under the mouse; True when the focus item changed.</summary>
+    Private Function DetermineFocusItem(ByVal e As MouseEventArgs) As Boolean
+      Dim item As GH_RibbonItem = Nothing
+      Dim tab As GH_RibbonTab = ActiveTab
+      ' A pressed button clears the focus, so no highlight is kept during a press or drag.
+      If e.Button = MouseButtons.None AndAlso tab IsNot Nothing Then
+        For Each p As GH_RibbonPanel In tab.Panels
+          If Not p.Visible OrElse Not p.Contains(e.Location) Then Continue For
+          For Each i As GH_RibbonItem In p.VisibleItems
+            If i.Contains(e.Location) Then item = i : Exit For
+          Next
+          Exit For
+        Next
+      End If
+      If item Is m_focus_item Then Return False
+      m_focus_item = item
+      Return True
+    End Function
+
+    Public Function AmIFocused(ByVal item As GH_RibbonItem) As Boolean
+      Return item IsNot Nothing AndAlso item Is m_focus_item
+    End Function
+
+    ''' <summary>Highlights the focus item behind its icon.</summary>
+    Public Sub RenderFocusRectangle(ByVal g As Graphics)
+      If m_focus_item Is Nothing Then Return
+      Dim rec As Rectangle = m_focus_item.ContentRegion
+      ' DrawRectangle covers one pixel more each way, so the outline is shrunk to stay inside.
+      rec.Width -= 1 : rec.Height -= 1
+      Using bg As New SolidBrush(Color.FromArgb(184, 191, 211)), pn As New Pen(Color.FromArgb(10, 36, 106))
+        g.FillRectangle(bg, rec)
+        g.DrawRectangle(pn, rec)
+      End Using
     End Sub
 #End Region
 

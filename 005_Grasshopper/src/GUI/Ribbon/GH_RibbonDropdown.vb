@@ -232,7 +232,7 @@ Public Class GH_RibbonDropdown
         For Each obj As IGH_ObjectProxy In objs
             If (obj.Exposure <> GH_Exposure.hidden) Then
                 ' The 12 leading spaces reserve room for the icon, and the scaled 10 adds padding.
-                Dim size As Size = GH_FontServer.MeasureString(New String(" "c, 12) + obj.Desc.Name, Me.Font)    '12 spaces
+                Dim size As Size = Size.Ceiling(GH_FontServer.MeasureString(New String(" "c, 12) + obj.Desc.Name, Me.Font))    '12 spaces
                 ColumnWidth = Math.Max(ColumnWidth, size.Width + Global_Proc.UiAdjust(10))
             End If
         Next

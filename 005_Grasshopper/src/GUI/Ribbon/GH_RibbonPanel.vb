@@ -97,7 +97,7 @@ Namespace Grasshopper.GUI.Ribbon
       Return -1
     End Function
 
-    Public Function Contains(ByVal id As Guid,
+    Public Overloads Function Contains(ByVal id As Guid,
                              exposure As GH_Exposure) As Boolean
       ' A plain dropdown exposure is matched as octonary Or dropdown, the same mapping
       ' PerformLayout uses. Other exposures, obscure flag included, must match exactly.

@@ -7,6 +7,8 @@ Namespace Grasshopper.GUI
 Public Class GH_HorizontalSeparator
   Inherits GH_DoubleBufferedPanel
 
+  Public Property DisplayMode As GH_SeparatorDisplay = GH_SeparatorDisplay.Etched
+
   ''' <summary>
   ''' Only the two full-width lines are drawn; xa and xb do not affect the output.
   ''' </summary>
@@ -39,6 +41,11 @@ Public Class GH_HorizontalSeparator
       Case 4, 5
         yd = 2 : yl = 3
     End Select
+
+    If DisplayMode = GH_SeparatorDisplay.EtchedFading Then
+      GH_GraphicsUtil.EtchFadingHorizontal(e.Graphics, x0, x1, yd)
+      Return
+    End If
 
     pen_dark = New Pen(Color.FromArgb(80, Color.Black))
     pen_light = New Pen(Color.FromArgb(150, Color.White))

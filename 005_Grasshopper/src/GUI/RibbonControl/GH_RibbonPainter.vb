@@ -3,7 +3,7 @@ Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Windows.Forms
 
-Namespace Grasshopper.GUI.RibbonControl
+Namespace Grasshopper.GUI.Ribbon
   ''' <summary>
   ''' Holds only shared helpers. The private constructor prevents instances.
   ''' </summary>
@@ -40,9 +40,9 @@ Namespace Grasshopper.GUI.RibbonControl
     Public Shared Function TabPaneBrush(ByVal rec As Rectangle, ByVal bg As System.Drawing.Color) As System.Drawing.Brush
       Dim blend As New Drawing2D.ColorBlend(4)
 
-      blend.Colors(0) = GH_GraphicsUtil.Colour_Scale(bg, 1.2)
-      blend.Colors(1) = GH_GraphicsUtil.Colour_Scale(bg, 1.1)
-      blend.Colors(2) = GH_GraphicsUtil.Colour_Scale(bg, 0.9)
+      blend.Colors(0) = GH_GraphicsUtil.ScaleColour(bg, 1.2)
+      blend.Colors(1) = GH_GraphicsUtil.ScaleColour(bg, 1.1)
+      blend.Colors(2) = GH_GraphicsUtil.ScaleColour(bg, 0.9)
       blend.Colors(3) = bg
       blend.Positions(0) = 0
       ' Positions are fractions of rec.Height. For a height of 100 they are 0.12 and 0.23.

@@ -12,8 +12,8 @@ Namespace Grasshopper.Kernel.Attributes
 
     Protected m_owner As T
     Private m_parent As IGH_Attributes
-    Private m_pivot As PointF
-    Private m_bounds As RectangleF
+    Protected m_pivot As PointF
+    Protected m_bounds As RectangleF
     Protected m_selected As Boolean
     Private m_layoutExpired As Boolean = True
 
@@ -288,6 +288,27 @@ Namespace Grasshopper.Kernel.Attributes
       Next
     End Sub
 
+    ''' <summary>
+    ''' Picks a shape by its outline: a window box must hold the whole path; a crossing box must
+    ''' hold it or touch its outline, widened by tolerance.
+    ''' </summary>
+    Public Shared Function SolvePathBoxPick(ByVal path As GraphicsPath, ByVal box As RectangleF, ByVal tolerance As Single, ByVal method As GH_PickBox) As Boolean
+      If path Is Nothing Then Return False
+      Dim extents As RectangleF = path.GetBounds()
+      If box.Contains(extents) Then Return True
+      If method <> GH_PickBox.Crossing Then Return False
+      If Not RectangleF.Inflate(extents, tolerance, tolerance).IntersectsWith(box) Then Return False
+      Using outline As GraphicsPath = DirectCast(path.Clone(), GraphicsPath), pen As New Pen(Color.Black, Math.Max(tolerance, 0.01F))
+        outline.Widen(pen)
+        Using region As New Region(outline)
+          region.Intersect(box)
+          Using identity As New Matrix()
+            Return region.GetRegionScans(identity).Length > 0
+          End Using
+        End Using
+      End Using
+    End Function
+
     Protected Shared Function IsIconMode(ByVal mode As GH_IconDisplayMode) As Boolean
       Select Case mode
         Case GH_IconDisplayMode.application : Return GH_DocumentObject.DrawObjectIcons
@@ -326,6 +347,7 @@ Namespace Grasshopper.Kernel.Attributes
 #Region "Serialization"
     Public Overridable Function Write(ByVal writer As GH_IO.Serialization.GH_IWriter) As Boolean Implements GH_IO.GH_ISerializable.Write
       writer.SetDrawingPointF("Pivot", Pivot)
+      writer.SetDrawingRectangleF("Bounds", Bounds)
       writer.SetBoolean("Selected", Selected)
       Return True
     End Function

@@ -931,7 +931,7 @@ Namespace Grasshopper.Kernel.Attributes
       If (visible = True) Then
         Dim palette As GH_Palette = GH_CapsuleRenderEngine.GetImpliedPalette(Owner)
         ' Components that cannot preview use the Hidden palette instead of Normal.
-        If (palette = GH_Palette.Normal AndAlso Owner.IsPreviewCapable = False) Then palette = GH_Palette.Hidden
+        If (palette = GH_Palette.Normal AndAlso DirectCast(Owner, IGH_PreviewObject).IsPreviewCapable = False) Then palette = GH_Palette.Hidden
         Dim capsule As GH_Capsule = GH_Capsule.CreateCapsule(Bounds, palette)
         Dim empty_input As Boolean = (Owner.Params.Input.Count = 0)
         Dim empty_output As Boolean = (Owner.Params.Output.Count = 0)

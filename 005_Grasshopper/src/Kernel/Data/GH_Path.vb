@@ -592,6 +592,15 @@ Namespace Grasshopper.Kernel.Data
             End Set
         End Property
 
+        ''' <summary>
+        ''' A copy of the indices of this path.
+        ''' </summary>
+        Public ReadOnly Property Indices() As Integer()
+            Get
+                Return CType(Me.m_path.Clone(), Integer())
+            End Get
+        End Property
+
         Public ReadOnly Property Length() As Integer
             Get
                 Return Me.m_path.Length

@@ -141,7 +141,7 @@ Namespace Grasshopper.Kernel.Data
     ''' <summary>
     ''' Gets the total number of data elements contained by this structure.
     ''' </summary>
-    Public ReadOnly Property DataCount As Integer
+    Public ReadOnly Property DataCount As Integer Implements IGH_Structure.DataCount
       Get
         Dim dc As Integer = 0
 

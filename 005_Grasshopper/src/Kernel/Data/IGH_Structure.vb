@@ -84,6 +84,7 @@ Namespace Grasshopper.Kernel.Data
 
     Function DataDescription(includeIndices As Boolean, includePaths As Boolean) As String
     ReadOnly Property IsEmpty As Boolean
+    ReadOnly Property DataCount As Integer
     ReadOnly Property PathCount As Integer
     ReadOnly Property Paths As IList(Of GH_Path)
     ReadOnly Property StructureProxy As IList(Of System.Collections.IList)

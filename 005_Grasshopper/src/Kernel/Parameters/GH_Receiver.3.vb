@@ -217,7 +217,7 @@ Namespace Grasshopper.Kernel.Parameters
       Dim item As ToolStripMenuItem = DirectCast(sender, ToolStripMenuItem)
       For Each param As IGH_Param In Me.Sources
         If param Is item.Tag Then
-          Dim viewport As Rectangle = Instances.ActiveCanvas.Viewport
+          Dim viewport As Rectangle = Instances.ActiveCanvas.Viewport.ScreenPort
 
           Dim bounds As RectangleF = param.Attributes.Bounds
           ' Targets the centre of the source's bounds, e.g. bounds (10, 20, 100×40) give (60, 40),

@@ -80,7 +80,7 @@ Namespace Grasshopper.Kernel.Parameters
     ''' </summary>
     Protected Overrides Function PreferredCast(ByVal data As Object) As GH_Interval2D
       If TypeOf data Is UVInterval Then
-        Return New GH_Interval2D(data)
+        Return New GH_Interval2D(DirectCast(data, UVInterval))
       End If
       Return Nothing
     End Function

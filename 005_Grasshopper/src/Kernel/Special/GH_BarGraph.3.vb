@@ -328,7 +328,7 @@ Namespace Grasshopper.Kernel.Special
 
         If (drawDigits = True) Then
           Dim text As String = String.Format("{0}%", Math.Round(series(i) * 100.0, 1))
-          Dim sz As Size = GH_FontServer.MeasureString(text, GH_FontServer.ConsoleSmallAdjusted)
+          Dim sz As Size = Size.Ceiling(GH_FontServer.MeasureString(text, GH_FontServer.ConsoleSmallAdjusted))
           ' Clamped to the component top so the label of the top gridline is not cut off above the
           ' object.
           canvas.Graphics.DrawString(text, GH_FontServer.ConsoleSmallAdjusted, bBrush, rec.Left - sz.Width, Math.Max(y - 0.5F * sz.Height, Bounds.Top))

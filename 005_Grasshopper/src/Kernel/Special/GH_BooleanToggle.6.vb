@@ -293,14 +293,14 @@ Namespace Grasshopper.Kernel.Special
         ' When the item has no owner, a red outline and message are drawn in place of the switch.
         If Owner Is Nothing Then
           Dim _CheckBounds As Rectangle = CheckBounds
-          Dim errpen As New Pen(ErrorColor, 2.0F)
-          Dim errbrush As New SolidBrush(ErrorColor)
+          Dim errpen As New Pen(ErrorHint, 2.0F)
+          Dim errbrush As New SolidBrush(ErrorHint)
           G.DrawRectangle(errpen, _CheckBounds)
           G.DrawString("开关失踪", GH_FontServer.StandardBold, errbrush, CType(NameBounds, RectangleF), GH_TextRenderingConstants.NearCenter)
           errpen.Dispose()
           errbrush.Dispose()
         Else
-          Dim rectanglePen As New Pen(EdgeColor, 2.0F)
+          Dim rectanglePen As New Pen(NormalEdge, 2.0F)
           G.DrawRectangle(rectanglePen, CheckBounds)
           rectanglePen.Dispose()
           Dim brush As SolidBrush
@@ -308,12 +308,12 @@ Namespace Grasshopper.Kernel.Special
             Dim fillBounds As Rectangle = CheckBounds
             ' The fill is inset 3 pixels, so the border stays visible around it.
             fillBounds.Inflate(-3, -3)
-            Dim fillBrush As New SolidBrush(ActiveColor)
+            Dim fillBrush As New SolidBrush(ActiveFill)
             G.FillRectangle(fillBrush, fillBounds)
             fillBrush.Dispose()
           End If
 
-          brush = New SolidBrush(EdgeColor)
+          brush = New SolidBrush(NormalEdge)
           G.DrawString(Owner.NickName, GH_FontServer.StandardBold, brush, CType(NameBounds, RectangleF), GH_TextRenderingConstants.NearCenter)
           brush.Dispose()
         End If

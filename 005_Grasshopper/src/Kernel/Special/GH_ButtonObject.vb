@@ -194,7 +194,7 @@ Namespace Grasshopper.Kernel.Special
     Private Sub Menu_ExpressionTextChanged(ByVal sender As GH_MenuTextBox, ByVal text As String)
       Dim result As GH_Variant = GH_Convert.ParseExpression(text, True)
       ' Red text flags input that does not parse. Nothing is committed until Enter.
-      If result.Type = GH_VariantType.invalid Then
+      If result.Type = GH_VariantType.null Then
         sender.TextBoxItem.ForeColor = Color.Red
       Else
         sender.TextBoxItem.ForeColor = SystemColors.ControlText

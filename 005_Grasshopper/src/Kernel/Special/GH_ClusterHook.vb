@@ -288,6 +288,88 @@ Namespace Grasshopper.Kernel.Special
   End Class
 
   ''' <summary>
+  ''' Attributes for an output hook. It has only an input grip, because data leaves the cluster
+  ''' through it.
+  ''' </summary>
+  Public Class GH_ClusterOutputHookAttributes
+    Inherits GH_ClusterHookAttributes(Of GH_ClusterOutputHook)
+
+    Private m_currentNickName As String = String.Empty
+
+    Public Sub New(owner As GH_ClusterOutputHook)
+      MyBase.New(owner)
+    End Sub
+
+    Public Overrides ReadOnly Property HasInputGrip As Boolean
+      Get
+        Return True
+      End Get
+    End Property
+
+    Public Overrides ReadOnly Property HasOutputGrip As Boolean
+      Get
+        Return False
+      End Get
+    End Property
+
+    Public Overrides ReadOnly Property InputGrip As System.Drawing.PointF
+      Get
+        Dim point As System.Drawing.PointF = MyBase.InputGrip
+        point.X += 1
+        Return point
+      End Get
+    End Property
+
+    Public Overrides Sub SetupTooltip(canvasPoint As System.Drawing.PointF, e As GUI.GH_TooltipDisplayEventArgs)
+      e.Icon = Owner.Icon_24x24
+      e.Title = Owner.Name
+      e.Text = Owner.Description
+      Select Case Owner.SourceCount
+        Case 0
+          e.Description = "Cluster outputs should have at least one source."
+        Case 1
+          e.Description = "This cluster output collects data from a single source."
+        Case Else
+          e.Description = String.Format("This cluster output collects data from {0} sources.", Owner.SourceCount)
+      End Select
+    End Sub
+
+    Protected Overrides Sub Render(canvas As GUI.Canvas.GH_Canvas, graphics As System.Drawing.Graphics,
+      channel As GUI.Canvas.GH_CanvasChannel)
+      If Owner.NickName <> m_currentNickName Then
+        m_currentNickName = Owner.NickName
+        ExpireLayout()
+        Layout()
+      End If
+
+      Select Case channel
+        Case GUI.Canvas.GH_CanvasChannel.Wires
+          If Owner.SourceCount > 0 Then RenderIncomingWires(canvas.Painter, Owner.Sources, Owner.WireDisplay)
+        Case GUI.Canvas.GH_CanvasChannel.Objects
+          If Not canvas.Viewport.IsVisible(Bounds, 10) Then Return
+          Dim palette As GUI.Canvas.GH_PaletteStyle
+          If Owner.SourceCount = 0 Then
+            palette = If(Selected, GUI.Canvas.GH_Skin.palette_warning_selected, GUI.Canvas.GH_Skin.palette_warning_standard)
+          Else
+            palette = If(Selected, GUI.Canvas.GH_Skin.palette_black_selected, GUI.Canvas.GH_Skin.palette_black_standard)
+          End If
+
+          GUI.Canvas.GH_CapsuleRenderEngine.RenderInputGrip(graphics, canvas.Viewport.Zoom, InputGrip, True)
+          RenderHookShape(graphics, canvas.Viewport.Zoom, Bounds, palette)
+          RenderNameShape(graphics, canvas.Viewport.Zoom, NameBounds, palette)
+
+          Dim alpha As Integer = GUI.Canvas.GH_Canvas.ZoomFadeLow
+          If alpha > 0 Then
+            canvas.SetSmartTextRenderingHint()
+            Using brush As New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(alpha, System.Drawing.Color.Black))
+              graphics.DrawString(Owner.NickName, GH_FontServer.StandardAdjusted, brush, NameBounds, GUI.GH_TextRenderingConstants.CenterCenter)
+            End Using
+          End If
+      End Select
+    End Sub
+  End Class
+
+  ''' <summary>
   ''' Cluster input parameter. It can be fed placeholder data so the cluster can run without an
   ''' outside source.
   ''' </summary>

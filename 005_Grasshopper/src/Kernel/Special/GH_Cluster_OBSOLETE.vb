@@ -720,7 +720,7 @@ Namespace Grasshopper.Kernel.Special
 
         ' The icon is overridden only when the picker reports a change, so an untouched dialog
         ' keeps the current icon.
-        If properties.iconPicker.IconChanged Then
+        If properties.IconModified Then
           SetIconOverride(properties.iconPicker.Icon)
         End If
 

@@ -73,7 +73,7 @@ Namespace Grasshopper.Kernel.Special
 
       If channel = GH_CanvasChannel.Wires Then
         ' The shadow is drawn in the Wires channel so it sits underneath every object.
-        GH_GraphicsUtil.RenderShadow(graphics, rec_colour_outer)
+        GH_GraphicsUtil.ShadowRectangle(graphics, Rectangle.Round(rec_colour_outer))
       ElseIf channel = GH_CanvasChannel.Objects Then
 
 
@@ -84,15 +84,17 @@ Namespace Grasshopper.Kernel.Special
         End Using
 
         Dim pal As GH_Palette = GH_Palette.Black
-        If IsHidden Then pal = GH_Palette.Grey
+        If Owner.Hidden Then pal = GH_Palette.Grey
 
         Dim style As GH_PaletteStyle = GH_Skin.GetPalette(pal)
 
-        graphics.DrawRectangle(style.Edge, rec_colour_outer.X, rec_colour_outer.Y, rec_colour_outer.Width, rec_colour_outer.Height)
+        Using edge As New Pen(style.Edge)
+          graphics.DrawRectangle(edge, rec_colour_outer.X, rec_colour_outer.Y, rec_colour_outer.Width, rec_colour_outer.Height)
+        End Using
 
         ' AndAlso binds tighter than OrElse. The ghost icon shows when the swatch is hidden, or
         ' when all three channels are below 64, which makes the colour too dark to read.
-        If IsHidden OrElse Owner.Value.R < 64 AndAlso Owner.Value.G < 64 AndAlso Owner.Value.B < 64 Then
+        If Owner.Hidden OrElse Owner.Value.R < 64 AndAlso Owner.Value.G < 64 AndAlso Owner.Value.B < 64 Then
           Dim element As GH_CapsuleElementIcon = GH_CapsuleElementIcon.GhostIcon
 
           Dim maxw As Single = 16.0F

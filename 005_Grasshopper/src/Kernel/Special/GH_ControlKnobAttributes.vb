@@ -20,6 +20,9 @@ Namespace Grasshopper.Kernel.Special
         ''' </summary>
         Private m_tuneData As TuningData = Nothing
 
+        ''' <summary>Side of the square the knob fills, in canvas units.</summary>
+        Public Const KnobSize As Integer = 60
+
         Public Sub New(ByVal owner As GH_ControlKnob)
             MyBase.New(owner)
             ' The knob is always a KnobSize square. Layout recomputes it from Pivot.
@@ -188,8 +191,8 @@ Namespace Grasshopper.Kernel.Special
         End Sub
 
         Private Sub DrawBase(ByVal graphics As System.Drawing.Graphics, ByVal zoom As Single, ByVal box As Rectangle)
-            Dim edgeColour As Color = Global_Proc.IIf(Of Color)(Me.Selected, GH_Skin.palette_normal_selected.m_edge, GH_Skin.palette_normal_standard.m_edge)
-            Dim meshcolor1 As Color = Global_Proc.IIf(Of Color)(Me.Selected, GH_Skin.palette_normal_selected.m_fill, GH_Skin.palette_normal_standard.m_fill)
+            Dim edgeColour As Color = If(Me.Selected, GH_Skin.palette_normal_selected.m_edge, GH_Skin.palette_normal_standard.m_edge)
+            Dim meshcolor1 As Color = If(Me.Selected, GH_Skin.palette_normal_selected.m_fill, GH_Skin.palette_normal_standard.m_fill)
             Dim meshcolor2 As Color = GH_GraphicsUtil.ScaleColour(meshcolor1, 0.8)
             Dim fillBrush As New Drawing2D.LinearGradientBrush(box, meshcolor1, meshcolor2, Drawing2D.LinearGradientMode.Vertical)
             fillBrush.WrapMode = Drawing2D.WrapMode.TileFlipXY

@@ -13,6 +13,9 @@ Namespace Grasshopper.Kernel.Special
   Partial Public Class GH_DialKnobAttributes
     Inherits GH_Attributes(Of GH_DialKnob)
 
+    ''' <summary>Side of the square the knob fills, in canvas units.</summary>
+    Public Const KnobSize As Integer = 60
+
 #Region " UI Properties "
 
     ''' <summary>

@@ -22,6 +22,9 @@ Namespace Grasshopper.Kernel.Special
     Inherits GH_Param(Of IGH_Goo)
     Implements IGH_FileDropTarget
 
+    Friend Const OneOver255 As Double = 1.0 / 255.0
+    Friend Const OneOver360 As Double = 1.0 / 360.0
+
 #Region "Construction"
     Sub New()
       MyBase.New(New GH_InstanceDescription("图像采样器", "Image", "提供图像(位图)采样例程.", "Params", "Input"))

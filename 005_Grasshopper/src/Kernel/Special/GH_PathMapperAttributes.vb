@@ -141,7 +141,7 @@ Namespace Grasshopper.Kernel.Special
             Dim mod_x As Integer = interior.X + (sinterior.Width \ 2)
             Dim row_y As Integer = sinterior.Y
 
-            For Each lexer As GH_LexerCombo In Me.Owner.Lexers
+            For Each lexer As Data.GH_LexerCombo In Me.Owner.Lexers
               Dim s_sz As SizeF = GH_FontServer.MeasureString(lexer.Source.Mask, GH_FontServer.ConsoleSmallAdjusted)
               Dim t_sz As SizeF = GH_FontServer.MeasureString(lexer.Target.Mask, GH_FontServer.ConsoleSmallAdjusted)
 

@@ -530,7 +530,7 @@ Namespace Grasshopper.Kernel.Special
 
         If (Not m_target Is Nothing) Then
           ' The wire ends on the target's bounding box instead of at the cursor.
-          pt_B = GH_GraphicsUtil.BoxClosestArcPoint(pt_A, m_target.Attributes.BoundingBox)
+          pt_B = GH_GraphicsUtil.BoxClosestArcPoint(pt_A, m_target.Attributes.Bounds)
         End If
 
         Try
@@ -548,7 +548,7 @@ Namespace Grasshopper.Kernel.Special
               light = Color.FromArgb(100, 255, 0, 0)
             End If
             If Not (m_target Is Nothing) Then
-              Dim bnds As Rectangle = GH_Convert.ToRectangle(m_target.Attributes.BoundingBox)
+              Dim bnds As Rectangle = GH_Convert.ToRectangle(m_target.Attributes.Bounds)
               bnds.Inflate(2, 2)
               sender.Graphics.FillRectangle(New SolidBrush(light), bnds)
               sender.Graphics.DrawRectangle(New Pen(dark), bnds)

@@ -47,6 +47,7 @@ Namespace Grasshopper.Kernel.Types
     ''' <param name="box">Box to convert.</param>
     ''' <param name="extrusion">When the method returns, receives an Extrusion or <see langword="Nothing"/>.</param>
     ''' <returns>True on success, False on failure.</returns>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function TryGetExtrusion(box As Box, <Out> ByRef extrusion As Extrusion) As Boolean
       ' Only boxes with at most one degenerate dimension can give an Extrusion. For other boxes
       ' ToGeometryBase returns a Point or LineCurve, which TryCast also rejects.
@@ -57,6 +58,7 @@ Namespace Grasshopper.Kernel.Types
 
 #Region "not for public use"
 
+    <System.Runtime.CompilerServices.Extension()>
     Friend Function ToGeometryBase(box As Box) As GeometryBase
 
       If Not box.IsValid Then

@@ -42,7 +42,7 @@ Namespace Grasshopper.Kernel.Types
 #Region "Construction"
     Public Sub New()
     End Sub
-    Public Sub New(ByVal curve As Geometry.Curve)
+    Public Sub New(ByVal curve As Rhino.Geometry.Curve)
       MyBase.New(curve)
     End Sub
     Public Sub New(ByVal ref_guid As Guid)
@@ -315,7 +315,7 @@ Namespace Grasshopper.Kernel.Types
       If GetType(T).IsAssignableFrom(GH_TypeLib.t_rc_curve) Then
         If (m_value Is Nothing) Then Return False
         Dim _target = m_value.DuplicateShallow()
-        target = CType(_target, T)
+        target = CType(CObj(_target), T)
         Return True
       End If
 

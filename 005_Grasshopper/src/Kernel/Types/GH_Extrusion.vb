@@ -538,7 +538,7 @@ Namespace Grasshopper.Kernel.Types
           ' This is the fallback for embedded geometry, or when the document object could not be
           ' found.
           If m_meshes.Length = 0 Then
-            Dim mesh = Mesh.CreateFromExtrusion(m_value, parameters)
+            Dim mesh As Mesh = Mesh.CreateFromExtrusion(m_value, parameters)
             If mesh IsNot Nothing Then m_meshes = {mesh}
           End If
 

@@ -532,7 +532,7 @@ Namespace Grasshopper.Kernel.Types
     ''' <summary>
     ''' Identifies the element class; saved fields store it to rebuild their elements.
     ''' </summary>
-    Public MustOverride ReadOnly Property ElementGuid As Guid
+    Public MustOverride ReadOnly Property ElementGuid As Guid Implements IGH_FieldElement.ElementGuid
     ''' <summary>
     ''' The region this element acts on.
     ''' </summary>

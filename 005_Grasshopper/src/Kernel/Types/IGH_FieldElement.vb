@@ -40,5 +40,9 @@ Namespace Grasshopper.Kernel.Types
 
     Property IsLimited As Boolean
     Property Limits As Box
+    ''' <summary>
+    ''' The id of the element type, written with each element so it can be read back.
+    ''' </summary>
+    ReadOnly Property ElementGuid As Guid
   End Interface
 End Namespace

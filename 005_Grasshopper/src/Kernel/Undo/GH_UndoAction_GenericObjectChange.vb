@@ -57,7 +57,7 @@ Public Class GH_UndoAction_GenericObjectChange
             ' Make wire connections.
             Me.m_wires.EnsureConnections(doc, True)
         Catch ex As Exception
-            ASSERT_Util.ASSERT(New Guid("{CC49BADA-D4FB-4014-8410-6D9D9AFC01D7}"), "An error occured in the GH_UndoAction_GenericObjectChange class: " & Global_Proc.lf & ex.Message)
+            ASSERT_Util.ASSERT(New Guid("{CC49BADA-D4FB-4014-8410-6D9D9AFC01D7}"), "An error occured in the GH_UndoAction_GenericObjectChange class: " & ASSERT_Util.lf & ex.Message)
         Finally
             ' Runs even if restoring fails, so the swap always completes.
             Me.m_data = buf

@@ -109,9 +109,9 @@ Namespace Grasshopper.Kernel.Undo
       End Get
     End Property
     Protected Overrides Sub Object_Undo(ByVal doc As GH_Document, ByVal obj As IGH_DocumentObject)
-      If Not TypeOf obj Is IGH_PreviewObject Then Throw New GH_UndoException("Object is not of type IGH_PreviewObject")
+      If Not TypeOf obj Is IGH_ActiveObject Then Throw New GH_UndoException("Object is not of type IGH_ActiveObject")
 
-      Dim a As IGH_PreviewObject = DirectCast(obj, IGH_PreviewObject)
+      Dim a As IGH_ActiveObject = DirectCast(obj, IGH_ActiveObject)
       Dim ll As Boolean = a.Locked
 
       a.Locked = m_locked

@@ -100,6 +100,13 @@ Namespace My.Resources
             End Get
         End Property
 
+        Friend ReadOnly Property LockedSolver() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("LockedSolver", resourceCulture)
+                Return CType(obj,System.Drawing.Bitmap)
+            End Get
+        End Property
+
         Friend ReadOnly Property NoRuntimeMessage() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("NoRuntimeMessage", resourceCulture)

@@ -49,7 +49,7 @@ Public NotInheritable Class ModelPageViewport : Inherits ModelViewport
   ''' Registered once for RhinoPageView when the type initialises. The same enabler serves
   ''' ContentEnabler and PushReference.
   ''' </summary>
-  Private Shared ReadOnly SharedContentEnabler As ModelContentEnabler = Global.Grasshopper.Rhinoceros.ModelContentEnabler.Add(Of ModelContentEnabler)(GetType(RhinoPageView), New ModelContentEnabler())
+  Friend Shared ReadOnly SharedContentEnabler As ModelContentEnabler = Global.Grasshopper.Rhinoceros.ModelContentEnabler.Add(Of ModelContentEnabler)(GetType(RhinoPageView), New ModelContentEnabler())
 
 #Region "Attributes"
 

@@ -266,7 +266,7 @@ Namespace Grasshopper.Rhinoceros.Display
         ''' Registered once for the view type when the class is initialised, and shared by all
         ''' instances.
         ''' </summary>
-        Shared ReadOnly SharedContentEnabler As ModelContentEnabler = Global.Grasshopper.Rhinoceros.ModelContentEnabler.Add(Of ModelContentEnabler)(GetType(RhinoView), New ModelContentEnabler())
+        Friend Shared ReadOnly SharedContentEnabler As ModelContentEnabler = Global.Grasshopper.Rhinoceros.ModelContentEnabler.Add(Of ModelContentEnabler)(GetType(RhinoView), New ModelContentEnabler())
 
         Friend Overrides ReadOnly Property ContentEnabler As Global.Grasshopper.Rhinoceros.ModelContentEnabler
             Get

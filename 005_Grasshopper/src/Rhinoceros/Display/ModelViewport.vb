@@ -385,19 +385,19 @@ Namespace Grasshopper.Rhinoceros.Display
         ' Chunk names come from NameOf, so renaming any of these properties changes the stored key
         ' and older files will no longer read it back. The names and order here must match
         ' ReadData.
-        Me.WriteChunk(writer, NameOf(Me.UserText), Me.UserText)
-        Me.WriteChunk(writer, NameOf(Me.View), Me.View)
-        Me.WriteChunk(writer, NameOf(Me.ConstructionPlane), Me.ConstructionPlane)
+        ModelData.WriteChunk(writer, NameOf(Me.UserText), Me.UserText)
+        ModelData.WriteChunk(writer, NameOf(Me.View), Me.View)
+        ModelData.WriteChunk(writer, NameOf(Me.ConstructionPlane), Me.ConstructionPlane)
         ' DisplayMode is stored with Write, not as a chunk, so ReadData must read it the same way.
-        Me.Write(writer, NameOf(Me.DisplayMode), Me.DisplayMode)
+        ModelData.Write(writer, NameOf(Me.DisplayMode), Me.DisplayMode)
         Return True
       End Function
       Protected Overrides Function ReadData(reader As GH_IReader) As Boolean
         If Not MyBase.ReadData(reader) Then Return False
-        Me.ReadChunk(reader, NameOf(Me.UserText), Me.UserText)
-        Me.ReadChunk(reader, NameOf(Me.View), Me.View)
-        Me.ReadChunk(reader, NameOf(Me.ConstructionPlane), Me.ConstructionPlane)
-        Me.Read(reader, NameOf(Me.DisplayMode), Me.DisplayMode)
+        ModelData.ReadChunk(reader, NameOf(Me.UserText), Me.UserText)
+        ModelData.ReadChunk(reader, NameOf(Me.View), Me.View)
+        ModelData.ReadChunk(reader, NameOf(Me.ConstructionPlane), Me.ConstructionPlane)
+        ModelData.Read(reader, NameOf(Me.DisplayMode), Me.DisplayMode)
         Return True
       End Function
 

@@ -671,16 +671,16 @@ Namespace Grasshopper.Rhinoceros.Drafting
       ''' </summary>
       Protected Overrides Function WriteData(writer As GH_IO.Serialization.GH_IWriter) As Boolean
         If Not MyBase.WriteData(writer) Then Return False
-        Write(writer, "Lines", _Lines)
+        ModelData.Write(writer, "Lines", _Lines)
         WriteChunk(writer, "Units", _Units)
-        Write(writer, "ScalingStyle", _ScalingStyle)
+        ModelData.Write(writer, "ScalingStyle", _ScalingStyle)
         Return True
       End Function
       Protected Overrides Function ReadData(reader As GH_IO.Serialization.GH_IReader) As Boolean
         If Not MyBase.ReadData(reader) Then Return False
-        Read(reader, "Lines", _Lines)
+        ModelData.Read(reader, "Lines", _Lines)
         ReadChunk(reader, "Units", _Units)
-        Read(reader, "ScalingStyle", _ScalingStyle)
+        ModelData.Read(reader, "ScalingStyle", _ScalingStyle)
         Return True
       End Function
 

@@ -41,7 +41,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
     ''' before the hairline range. For example, -10 gives "Inherited", -1 gives "No Print", 0.00005
     ''' gives "Hairline" and 0.35 gives a formatted number.
     ''' </summary>
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements IGH_Goo.ToString
       If Double.IsNaN(Value) Then
         Return "(None)"
       ElseIf Value = -10 Then

@@ -734,7 +734,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
       ''' This must cover the same fields as Equivalents. A field added to one but not the other
       ''' lets equal attributes hash differently.
       ''' </summary>
-      Protected Overrides Function GetHashCode(ByVal comparer As Collections.IEqualityComparer) As Integer
+      Protected Overrides Function GetHashCode(ByVal comparer As IEqualityComparer) As Integer
         Return MyBase.GetHashCode(comparer) Xor
                  comparer.GetHashCode(BackgroundFillMode) Xor
                  comparer.GetHashCode(BackgroundFillColor) Xor
@@ -757,7 +757,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
         Return Equivalents(other, EquivalenceComparisons.DefaultEquivalence)
       End Function
 
-      Protected Overrides Function Equals(ByVal other As Object, ByVal comparer As Collections.IEqualityComparer) As Boolean
+      Protected Overrides Function Equals(ByVal other As Object, ByVal comparer As IEqualityComparer) As Boolean
         Return Equivalents(TryCast(other, Attributes), EquivalenceComparisons.AsEquivalenceComparer(comparer))
       End Function
 
@@ -843,43 +843,43 @@ Namespace Grasshopper.Rhinoceros.Drafting
       ''' </summary>
       Protected Overrides Function WriteData(ByVal writer As GH_IO.Serialization.GH_IWriter) As Boolean
         If Not MyBase.WriteData(writer) Then Return False
-        Write(writer, "BackgroundFillMode", BackgroundFillMode)
-        Write(writer, "BackgroundFillColor", BackgroundFillColor)
-        Write(writer, "BackgroundFillPrintColor", BackgroundFillPrintColor)
-        Write(writer, "IsBoundaryVisible", IsBoundaryVisible)
-        Write(writer, "BoundaryColor", BoundaryColor)
-        Write(writer, "BoundaryPrintColor", BoundaryPrintColor)
+        ModelData.Write(writer, "BackgroundFillMode", BackgroundFillMode)
+        ModelData.Write(writer, "BackgroundFillColor", BackgroundFillColor)
+        ModelData.Write(writer, "BackgroundFillPrintColor", BackgroundFillPrintColor)
+        ModelData.Write(writer, "IsBoundaryVisible", IsBoundaryVisible)
+        ModelData.Write(writer, "BoundaryColor", BoundaryColor)
+        ModelData.Write(writer, "BoundaryPrintColor", BoundaryPrintColor)
         ' The linetype is written as a chunk, so ReadData must read it with ReadChunk.
         WriteChunk(writer, "BoundaryLinetype", BoundaryLinetype)
-        Write(writer, "BoundaryLineWeight", BoundaryLineWeight)
-        Write(writer, "SectionFillRule", SectionFillRule)
-        Write(writer, "HatchPattern", HatchPattern)
-        Write(writer, "HatchScale", HatchScale)
-        Write(writer, "HatchRotation", HatchRotation)
-        Write(writer, "HatchPatternColor", HatchPatternColor)
-        Write(writer, "HatchPatternPrintColor", HatchPatternPrintColor)
-        Write(writer, "HatchPatternLineWeight", HatchPatternLineWeight)
+        ModelData.Write(writer, "BoundaryLineWeight", BoundaryLineWeight)
+        ModelData.Write(writer, "SectionFillRule", SectionFillRule)
+        ModelData.Write(writer, "HatchPattern", HatchPattern)
+        ModelData.Write(writer, "HatchScale", HatchScale)
+        ModelData.Write(writer, "HatchRotation", HatchRotation)
+        ModelData.Write(writer, "HatchPatternColor", HatchPatternColor)
+        ModelData.Write(writer, "HatchPatternPrintColor", HatchPatternPrintColor)
+        ModelData.Write(writer, "HatchPatternLineWeight", HatchPatternLineWeight)
 
         Return True
       End Function
 
       Protected Overrides Function ReadData(ByVal reader As GH_IO.Serialization.GH_IReader) As Boolean
         If Not MyBase.ReadData(reader) Then Return False
-        Read(reader, "BackgroundFillMode", BackgroundFillMode)
-        Read(reader, "BackgroundFillColor", BackgroundFillColor)
-        Read(reader, "BackgroundFillPrintColor", BackgroundFillPrintColor)
-        Read(reader, "IsBoundaryVisible", IsBoundaryVisible)
-        Read(reader, "BoundaryColor", BoundaryColor)
-        Read(reader, "BoundaryPrintColor", BoundaryPrintColor)
+        ModelData.Read(reader, "BackgroundFillMode", BackgroundFillMode)
+        ModelData.Read(reader, "BackgroundFillColor", BackgroundFillColor)
+        ModelData.Read(reader, "BackgroundFillPrintColor", BackgroundFillPrintColor)
+        ModelData.Read(reader, "IsBoundaryVisible", IsBoundaryVisible)
+        ModelData.Read(reader, "BoundaryColor", BoundaryColor)
+        ModelData.Read(reader, "BoundaryPrintColor", BoundaryPrintColor)
         ReadChunk(reader, "BoundaryLinetype", BoundaryLinetype)
-        Read(reader, "BoundaryLineWeight", BoundaryLineWeight)
-        Read(reader, "SectionFillRule", SectionFillRule)
-        Read(reader, "HatchPattern", HatchPattern)
-        Read(reader, "HatchScale", HatchScale)
-        Read(reader, "HatchRotation", HatchRotation)
-        Read(reader, "HatchPatternColor", HatchPatternColor)
-        Read(reader, "HatchPatternPrintColor", HatchPatternPrintColor)
-        Read(reader, "HatchPatternLineWeight", HatchPatternLineWeight)
+        ModelData.Read(reader, "BoundaryLineWeight", BoundaryLineWeight)
+        ModelData.Read(reader, "SectionFillRule", SectionFillRule)
+        ModelData.Read(reader, "HatchPattern", HatchPattern)
+        ModelData.Read(reader, "HatchScale", HatchScale)
+        ModelData.Read(reader, "HatchRotation", HatchRotation)
+        ModelData.Read(reader, "HatchPatternColor", HatchPatternColor)
+        ModelData.Read(reader, "HatchPatternPrintColor", HatchPatternPrintColor)
+        ModelData.Read(reader, "HatchPatternLineWeight", HatchPatternLineWeight)
 
         Return True
       End Function

@@ -533,7 +533,7 @@ Namespace Grasshopper.Rhinoceros.Model
       End Get
     End Property
 
-    Private Shared ReadOnly SharedContentEnabler As New ModelContentEnabler
+    Friend Shared ReadOnly SharedContentEnabler As New ModelContentEnabler
 
 #End Region
 

@@ -165,32 +165,32 @@ Namespace Grasshopper.Rhinoceros.Model
       ''' </summary>
       Protected Overrides Function WriteData(writer As GH_IO.Serialization.GH_IWriter) As Boolean
         If Not MyBase.WriteData(writer) Then Return False
-        Write(writer, "Hidden", Me.Hidden)
-        Write(writer, "HiddenOnModel", Me.HiddenOnModel)
-        Write(writer, "HiddenOnNewDetail", Me.HiddenOnNewDetail)
-        Write(writer, "Locked", Me.Locked)
+        ModelData.Write(writer, "Hidden", Me.Hidden)
+        ModelData.Write(writer, "HiddenOnModel", Me.HiddenOnModel)
+        ModelData.Write(writer, "HiddenOnNewDetail", Me.HiddenOnNewDetail)
+        ModelData.Write(writer, "Locked", Me.Locked)
         WriteChunk(writer, "DisplayColor", Me.DisplayColor)
         WriteChunk(writer, "DraftingColor", Me.DraftingColor)
-        Write(writer, "Linetype", Me.Linetype)
-        Write(writer, "LineWeight", Me.LineWeight)
-        Write(writer, "SectionStyle", Me.SectionStyle)
-        Write(writer, "Material", Me.Material)
+        ModelData.Write(writer, "Linetype", Me.Linetype)
+        ModelData.Write(writer, "LineWeight", Me.LineWeight)
+        ModelData.Write(writer, "SectionStyle", Me.SectionStyle)
+        ModelData.Write(writer, "Material", Me.Material)
         Return True
       End Function
 
       Protected Overrides Function ReadData(reader As GH_IO.Serialization.GH_IReader) As Boolean
         If Not MyBase.ReadData(reader) Then Return False
-        Read(reader, "Hidden", Me.Hidden)
-        Read(reader, "HiddenOnModel", Me.HiddenOnModel)
-        Read(reader, "HiddenOnNewDetail", Me.HiddenOnNewDetail)
-        Read(reader, "Locked", Me.Locked)
+        ModelData.Read(reader, "Hidden", Me.Hidden)
+        ModelData.Read(reader, "HiddenOnModel", Me.HiddenOnModel)
+        ModelData.Read(reader, "HiddenOnNewDetail", Me.HiddenOnNewDetail)
+        ModelData.Read(reader, "Locked", Me.Locked)
         ' Colours use the chunk variants on both sides, so writer and reader must stay paired.
         ReadChunk(reader, "DisplayColor", Me.DisplayColor)
         ReadChunk(reader, "DraftingColor", Me.DraftingColor)
-        Read(reader, "Linetype", Me.Linetype)
-        Read(reader, "LineWeight", Me.LineWeight)
-        Read(reader, "SectionStyle", Me.SectionStyle)
-        Read(reader, "Material", Me.Material)
+        ModelData.Read(reader, "Linetype", Me.Linetype)
+        ModelData.Read(reader, "LineWeight", Me.LineWeight)
+        ModelData.Read(reader, "SectionStyle", Me.SectionStyle)
+        ModelData.Read(reader, "Material", Me.Material)
         Return True
       End Function
 

@@ -1121,7 +1121,7 @@ Namespace Grasshopper.Rhinoceros.Model
     End Function
 
     Private Shared ReadOnly SharedContentEnabler As ModelContentEnabler = Global.Grasshopper.Rhinoceros.ModelContentEnabler.Add(GetType(RhinoObject), New ModelContentEnabler())
-    Private Shared ReadOnly SharedLightEnabler As ModelLightEnabler = Global.Grasshopper.Rhinoceros.ModelContentEnabler.Add(GetType(LightObject), New ModelLightEnabler())
+    Friend Shared ReadOnly SharedLightEnabler As ModelLightEnabler = Global.Grasshopper.Rhinoceros.ModelContentEnabler.Add(GetType(LightObject), New ModelLightEnabler())
 
     Friend Overrides ReadOnly Property ContentEnabler As Global.Grasshopper.Rhinoceros.ModelContentEnabler
       Get

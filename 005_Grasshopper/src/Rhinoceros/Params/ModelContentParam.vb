@@ -90,7 +90,7 @@ Namespace Grasshopper.Rhinoceros.Params
     ''' <summary>
     ''' Baking is possible as soon as any non-null volatile item is bake-aware.
     ''' </summary>
-    ReadOnly Property IsBakeCapable As Boolean
+    ReadOnly Property IsBakeCapable As Boolean Implements IGH_BakeAwareObject.IsBakeCapable
       Get
         Return VolatileData.AllData(True).Any(Function(x) TypeOf x Is IGH_BakeAwareData)
       End Get

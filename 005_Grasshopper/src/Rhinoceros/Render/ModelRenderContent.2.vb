@@ -26,6 +26,7 @@ Namespace Grasshopper.Rhinoceros.Render
         ''' The shared constructor registers one enabler for the RenderContent type; ContentEnabler
         ''' hands out that same instance for every render content.
         ''' </summary>
+        Friend Shared ReadOnly SharedContentEnabler As ModelContentEnabler
         Shared Sub New()
             SharedContentEnabler = Grasshopper.Rhinoceros.ModelContentEnabler.Add(Of ModelContentEnabler)(GetType(RenderContent), New ModelContentEnabler())
         End Sub

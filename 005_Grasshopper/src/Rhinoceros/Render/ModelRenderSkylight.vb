@@ -65,7 +65,7 @@ Public NotInheritable Class ModelRenderSkylight : Inherits ModelContent
   ''' <summary>
   ''' Registered once per type, for Rhino.Render.Skylight content.
   ''' </summary>
-  Private Shared ReadOnly SharedContentEnabler As ModelContentEnabler = Grasshopper.Rhinoceros.ModelContentEnabler.Add(Of ModelContentEnabler)(GetType(Rhino.Render.Skylight), New ModelContentEnabler())
+  Friend Shared ReadOnly SharedContentEnabler As ModelContentEnabler = Grasshopper.Rhinoceros.ModelContentEnabler.Add(Of ModelContentEnabler)(GetType(Rhino.Render.Skylight), New ModelContentEnabler())
 
   Public Shared Widening Operator CType(attributes As Attributes) As ModelRenderSkylight
     ' A Nothing argument gives Nothing, not an empty skylight.
@@ -226,15 +226,15 @@ Public NotInheritable Class ModelRenderSkylight : Inherits ModelContent
     ''' </summary>
     Protected Overrides Function WriteData(writer As GH_IO.Serialization.GH_IWriter) As Boolean
       MyBase.WriteData(writer)
-      Write(writer, "Enabled", Me.Enabled)
-      Write(writer, "EnvironmentOverride", Me.EnvironmentOverride)
+      ModelData.Write(writer, "Enabled", Me.Enabled)
+      ModelData.Write(writer, "EnvironmentOverride", Me.EnvironmentOverride)
       Write(Of ModelRenderEnvironment)(writer, "Environment", Me.Environment)
       Return True
     End Function
     Protected Overrides Function ReadData(reader As GH_IO.Serialization.GH_IReader) As Boolean
       MyBase.ReadData(reader)
-      Read(reader, "Enabled", Me.Enabled)
-      Read(reader, "EnvironmentOverride", Me.EnvironmentOverride)
+      ModelData.Read(reader, "Enabled", Me.Enabled)
+      ModelData.Read(reader, "EnvironmentOverride", Me.EnvironmentOverride)
       Read(Of ModelRenderEnvironment)(reader, "Environment", Me.Environment)
       Return True
     End Function

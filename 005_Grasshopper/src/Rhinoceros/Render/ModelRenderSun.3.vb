@@ -309,7 +309,7 @@ Namespace Grasshopper.Rhinoceros.Render
     End Sub
     Private Shared ReadOnly FuzzySprite As New Rhino.Display.DisplayBitmap(My.Resources.Res_ObjectIcons.FuzzySprite_64x64)
 #End Region
-    Private Shared ReadOnly SharedContentEnabler As Rhinoceros.ModelContentEnabler = Rhinoceros.ModelContentEnabler.Add(Of ModelContentEnabler)(GetType(Rhino.Render.Sun), New ModelContentEnabler())
+    Friend Shared ReadOnly SharedContentEnabler As Rhinoceros.ModelContentEnabler = Rhinoceros.ModelContentEnabler.Add(Of ModelContentEnabler)(GetType(Rhino.Render.Sun), New ModelContentEnabler())
     Friend Overrides ReadOnly Property ContentEnabler As Rhinoceros.ModelContentEnabler
       Get
         Return SharedContentEnabler

@@ -474,19 +474,19 @@ Namespace Grasshopper.Rhinoceros.Render
       ''' </summary>
       Protected Overrides Function WriteData(writer As GH_IO.Serialization.GH_IWriter) As Boolean
         If Not MyBase.WriteData(writer) Then Return False
-        Write(writer, "MappingType", MappingType)
-        Write(writer, "Channel", Channel)
-        Write(writer, "LocalTransform", LocalTransform)
-        Write(writer, "Projection", Projection)
-        Write(writer, "TextureSpace", TextureSpace)
-        Write(writer, "Capped", Capped)
+        ModelData.Write(writer, "MappingType", MappingType)
+        ModelData.Write(writer, "Channel", Channel)
+        ModelData.Write(writer, "LocalTransform", LocalTransform)
+        ModelData.Write(writer, "Projection", Projection)
+        ModelData.Write(writer, "TextureSpace", TextureSpace)
+        ModelData.Write(writer, "Capped", Capped)
         WriteGeometry(writer, "Geometry", Geometry)
-        Write(writer, "Position", Position)
-        Write(writer, "Rotation", Rotation)
-        Write(writer, "Size", Size)
-        Write(writer, "Offset", Offset)
-        Write(writer, "Repeat", Repeat)
-        Write(writer, "UVWRotation", UVWRotation)
+        ModelData.Write(writer, "Position", Position)
+        ModelData.Write(writer, "Rotation", Rotation)
+        ModelData.Write(writer, "Size", Size)
+        ModelData.Write(writer, "Offset", Offset)
+        ModelData.Write(writer, "Repeat", Repeat)
+        ModelData.Write(writer, "UVWRotation", UVWRotation)
 
         Return True
       End Function
@@ -497,19 +497,19 @@ Namespace Grasshopper.Rhinoceros.Render
       ''' </summary>
       Protected Overrides Function ReadData(reader As GH_IO.Serialization.GH_IReader) As Boolean
         If Not MyBase.ReadData(reader) Then Return False
-        Read(reader, "MappingType", MappingType)
-        Read(reader, "Channel", Channel)
-        Read(reader, "LocalTransform", LocalTransform)
-        Read(reader, "Projection", Projection)
-        Read(reader, "TextureSpace", TextureSpace)
-        Read(reader, "Capped", Capped)
+        ModelData.Read(reader, "MappingType", MappingType)
+        ModelData.Read(reader, "Channel", Channel)
+        ModelData.Read(reader, "LocalTransform", LocalTransform)
+        ModelData.Read(reader, "Projection", Projection)
+        ModelData.Read(reader, "TextureSpace", TextureSpace)
+        ModelData.Read(reader, "Capped", Capped)
         ReadGeometry(reader, "Geometry", Geometry)
-        Read(reader, "Position", Position)
-        Read(reader, "Rotation", Rotation)
-        Read(reader, "Size", Size)
-        Read(reader, "Offset", Offset)
-        Read(reader, "Repeat", Repeat)
-        Read(reader, "UVWRotation", UVWRotation)
+        ModelData.Read(reader, "Position", Position)
+        ModelData.Read(reader, "Rotation", Rotation)
+        ModelData.Read(reader, "Size", Size)
+        ModelData.Read(reader, "Offset", Offset)
+        ModelData.Read(reader, "Repeat", Repeat)
+        ModelData.Read(reader, "UVWRotation", UVWRotation)
 
         Return True
       End Function

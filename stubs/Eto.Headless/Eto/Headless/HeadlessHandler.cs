@@ -172,6 +172,13 @@ namespace Eto.Headless
     {
       _values["Visible"] = true;
       _values["IsOpen"] = true;
+      // as a native window does, one shown for the first time loads its controls first
+      if (Widget is Control control && !control.Loaded)
+      {
+        Raise("OnPreLoad", EventArgs.Empty);
+        Raise("OnLoad", EventArgs.Empty);
+        Raise("OnLoadComplete", EventArgs.Empty);
+      }
       Raise("OnShown", EventArgs.Empty);
       HeadlessPlatform.OnShowing(new ShowingEventArgs(this, modal));
       // a modal window returns at once: what the code left open is closed as the user would

@@ -21,6 +21,7 @@ namespace Rhino.ApplicationSettings
     InactiveCaption = 15,
     PanelBackground = 16,
     ActiveViewportTitle = 17,
-    InactiveViewportTitle = 18
+    InactiveViewportTitle = 18,
+    NotifierBackground = 19
   }
 }

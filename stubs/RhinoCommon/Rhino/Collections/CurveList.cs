@@ -7,6 +7,7 @@ namespace Rhino.Collections
   public class CurveList : RhinoList<Curve>
   {
     public CurveList() { }
+    public CurveList(int initialCapacity) : base(initialCapacity) { }
     public CurveList(IEnumerable<Curve> collection) : base(collection) { }
   }
 }

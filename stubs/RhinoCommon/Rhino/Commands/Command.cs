@@ -47,6 +47,10 @@ namespace Rhino.Commands
     }
 
     protected abstract Result RunCommand(RhinoDoc doc, RunMode mode);
+    /// <summary>What the host does itself once the command's own part has run (selection commands select here).</summary>
+    internal virtual Result AfterRunCommand(RhinoDoc doc, Result rc) { return rc; }
+    /// <summary>The id of the command that ran last.</summary>
+    public static Guid LastCommandId { get; private set; }
 
     /// <summary>Called by the host to run the command.</summary>
     internal Result Run(RhinoDoc doc, RunMode mode)
@@ -54,10 +58,11 @@ namespace Rhino.Commands
       s_running.Add(this);
       BeginCommand?.Invoke(this, new CommandEventArgs(this, doc, Result.Nothing));
       var rc = Result.Failure;
-      try { rc = RunCommand(doc, mode); return rc; }
+      try { rc = RunCommand(doc, mode); rc = AfterRunCommand(doc, rc); return rc; }
       finally
       {
         s_running.Remove(this);
+        LastCommandId = Id;
         if (s_running.Count == 0)
         {
           foreach (var picked in Rhino.Input.Custom.GetObject.PostSelected) (picked.Document?.Objects.FindId(picked.Id) ?? picked).Select(false);

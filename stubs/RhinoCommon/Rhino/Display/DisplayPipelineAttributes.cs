@@ -84,5 +84,60 @@ namespace Rhino.Display
     public PointStyle PointCloudStyle { get; set; } = PointStyle.Simple;
     public float PointCloudRadius { get; set; } = 2f;
     public float ShadowTransparencyTolerance { get; set; } = 0.5f;
+    /// <summary>How the back faces of shaded objects are drawn.</summary>
+    public enum BackfaceStyle { UseFrontFaceSettings = 0, CullBackfaces = 1, UseObjectColor = 2, UseSingleColorForAll = 3 }
+    public BackfaceStyle BackfaceDisplayStyle { get; set; } = BackfaceStyle.UseFrontFaceSettings;
+    // Lighting and clipping planes.
+    public bool UseLightColor { get; set; }
+    public bool ShowClippingFills { get; set; } = true;
+    public bool ShowClippingEdges { get; set; } = true;
+    public bool ClippingShadeSelectedPlane { get; set; }
+    public bool ClipSelectionHighlight { get; set; } = true;
+    public enum ClippingPlaneFillColorUse { ObjectColor = 0, Black = 1, SolidColor = 2 }
+    public ClippingPlaneFillColorUse ClippingPlaneFillColorUsage { get; set; } = ClippingPlaneFillColorUse.ObjectColor;
+    public Color ClippingFillColor { get; set; } = Color.Black;
+    public enum ClippingEdgeColorUse { ObjectColor = 0, NoColor = 1, SolidColor = 2 }
+    public ClippingEdgeColorUse ClippingEdgeColorUsage { get; set; } = ClippingEdgeColorUse.ObjectColor;
+    public Color ClippingEdgeColor { get; set; } = Color.Black;
+    public enum ClippingShadeColorUse { ObjectColor = 0, BackReverse = 1, SolidColor = 2 }
+    public ClippingShadeColorUse ClippingShadeColorUsage { get; set; } = ClippingShadeColorUse.ObjectColor;
+    public Color ClippingShadeColor { get; set; } = Color.Black;
+    public int ClippingEdgeThickness { get; set; } = 1;
+    public int ClippingShadeTransparency { get; set; }
+    public bool UseSectionStyles { get; set; }
+    // Shadows, grid and axes.
+    public bool ShadowsOn { get; set; }
+    public int ShadowIntensity { get; set; } = 100;
+    public int ShadowMemoryUsage { get; set; } = 4096;
+    public int SkylightShadowQuality { get; set; }
+    public int ShadowSoftEdgeQuality { get; set; }
+    public float ShadowEdgeBlur { get; set; }
+    public float ShadowBiasX { get; set; }
+    public float ShadowClippingRadius { get; set; }
+    public bool ShadowsIgnoreUserDefinedClippingPlanes { get; set; }
+    public Color ShadowColor { get; set; } = Color.Black;
+    public int AxesSizePercentage { get; set; } = 100;
+    public int GridTransparency { get; set; }
+    public int GridPlaneTransparency { get; set; } = 90;
+    public enum GridPlaneVisibilityMode { ShownInParallelViews = 0, ShownInAllViews = 1 }
+    public GridPlaneVisibilityMode GridPlaneVisibility { get; set; } = GridPlaneVisibilityMode.ShownInParallelViews;
+    public enum WorldAxesIconColorUse { AxisColors = 0, BackReverse = 1, SolidColor = 2 }
+    public WorldAxesIconColorUse WorldAxesIconColorUsage { get; set; } = WorldAxesIconColorUse.AxisColors;
+    public bool PlaneUsesGridColor { get; set; }
+    public Color GridPlaneColor { get; set; } = Color.Black;
+    // Rendered-mode settings: the ground plane and the linear workflow follow the document unless set here.
+    public enum GroundPlaneUsages { ByDocument = 0, Custom = 1 }
+    public GroundPlaneUsages GroundPlaneUsage { get; set; } = GroundPlaneUsages.ByDocument;
+    public enum LinearWorkflowUsages { ByDocument = 0, Custom = 1 }
+    public LinearWorkflowUsages LinearWorkflowUsage { get; set; } = LinearWorkflowUsages.ByDocument;
+    public bool PreProcessColors { get; set; }
+    public bool PreProcessTextures { get; set; }
+    public float PreProcessGamma { get; set; } = 2.2f;
+    public bool PostProcessFrameBuffer { get; set; }
+    public float PostProcessGamma { get; set; } = 2.2f;
+    public bool FrontFlatShaded { get; set; }
+    public bool FrontOverrideObjectColor { get; set; }
+    public Color FrontDiffuse { get; set; } = Color.White;
+    public bool BakeTextures { get; set; } = true;
   }
 }

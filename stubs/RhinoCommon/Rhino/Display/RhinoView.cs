@@ -17,6 +17,7 @@ namespace Rhino.Display
     public RhinoDoc Document { get; }
     public RhinoViewport MainViewport { get; }
     public RhinoViewport ActiveViewport => MainViewport;
+    public DisplayPipeline DisplayPipeline { get; } = new DisplayPipeline();
     public Guid ActiveViewportID => MainViewport.Id;
     public bool Maximized { get; set; }
     public bool Floating { get; set; }
@@ -27,8 +28,19 @@ namespace Rhino.Display
     public void ShowToast(string message) { RhinoApp.WriteLine(message); }
     /// <summary>Closes the view: it leaves its document's view table.</summary>
     public bool Close() { return Document != null && Document.Views.Remove(this); }
-    /// <summary>Whether views redraw; they draw nothing here, the switch is only kept.</summary>
-    public static bool EnableDrawing { get; set; } = true;
+    static bool s_enable_drawing = true;
+    /// <summary>Whether views redraw; they draw nothing here, the switch is kept and its changes are raised for the active document.</summary>
+    public static bool EnableDrawing
+    {
+      get { return s_enable_drawing; }
+      set
+      {
+        if (s_enable_drawing == value) return;
+        s_enable_drawing = value;
+        EnableDrawingChanged?.Invoke(null, new ViewEnableDrawingEventArgs(RhinoDoc.ActiveDoc?.RuntimeSerialNumber ?? 0, value));
+      }
+    }
+    public static event EventHandler<ViewEnableDrawingEventArgs> EnableDrawingChanged;
     public static event EventHandler<ViewEventArgs> Create;
     public static event EventHandler<ViewEventArgs> Destroy;
     public static event EventHandler<ViewEventArgs> SetActive;

@@ -198,6 +198,7 @@ namespace Rhino.Display
       return c;
     }
     public bool SetUserStrings(System.Collections.Specialized.NameValueCollection strings) { if (strings != null) foreach (string k in strings.AllKeys) SetUserString(k, strings[k]); return true; }
+    public bool SetUserStrings(System.Collections.Generic.IEnumerable<System.Collections.Generic.KeyValuePair<string, string>> strings, bool append) { if (!append) m_user_strings.Clear(); if (strings != null) foreach (var pair in strings) SetUserString(pair.Key, pair.Value); return true; }
     public bool DeleteUserString(string key) { return m_user_strings.Remove(key ?? string.Empty); }
     public override string ToString() { return Name; }
   }

@@ -11,12 +11,34 @@ using Rhino.Geometry;
 
 namespace Rhino.Display
 {
-  public static class ViewCapture
+  public class ViewCapture
   {
     const string SvgNamespace = "http://www.w3.org/2000/svg";
 
+    public int Width { get; set; }
+    public int Height { get; set; }
+    public bool ScaleScreenItems { get; set; }
+    public bool DrawAxes { get; set; }
+    public bool DrawGrid { get; set; }
+    public bool DrawGridAxes { get; set; }
+    public bool TransparentBackground { get; set; }
+    public bool Preview { get; set; }
+    public int RealtimeRenderPasses { get; set; }
+
+    /// <summary>Views draw nothing here: the picture is the size asked for, filled with the background (clear when transparent).</summary>
+    public System.Drawing.Bitmap CaptureToBitmap(RhinoView sourceView)
+    {
+      if (sourceView == null || Width <= 0 || Height <= 0) return null;
+      var bitmap = new System.Drawing.Bitmap(Width, Height, System.Drawing.Imaging.PixelFormat.Format32bppArgb);
+      using (var g = Graphics.FromImage(bitmap))
+        g.Clear(TransparentBackground ? Color.Transparent : Color.White);
+      return bitmap;
+    }
+
     /// <summary>Views draw nothing here, so there is no picture.</summary>
     public static System.Drawing.Bitmap CaptureToBitmap(ViewCaptureSettings settings) { return null; }
+    /// <summary>Sends the pages to the printer; this host drives no printer, so nothing is sent.</summary>
+    public static bool SendToPrinter(string printerName, ViewCaptureSettings[] settings) { return false; }
     public static XmlDocument CaptureToSvg(ViewCaptureSettings settings)
     {
       if (settings == null || settings.Document == null) return null;

@@ -15,6 +15,14 @@ namespace Rhino.Display
     bool m_scale_to_fit;
 
     public ViewCaptureSettings() { }
+    /// <summary>Settings for capturing the view's active viewport onto a whole page of the size (in dots) at the resolution.</summary>
+    public ViewCaptureSettings(RhinoView sourceView, Size mediaSize, double dpi)
+    {
+      Document = sourceView?.Document;
+      SetViewport(sourceView?.ActiveViewport);
+      SetLayout(mediaSize, new Rectangle(System.Drawing.Point.Empty, mediaSize));
+      Resolution = dpi;
+    }
     /// <summary>Writes the capture options to a child of the settings with the name.</summary>
     public void Save(string name, PersistentSettings settings)
     {

@@ -5,8 +5,13 @@ using System.Linq;
 namespace Rhino.DocObjects
 {
   [Serializable]
-  public class Font
+  public class Font : System.Runtime.Serialization.ISerializable
   {
+    /// <summary>Binary serialization writes the font's fields.</summary>
+    public void GetObjectData(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context)
+    {
+      Runtime.FieldSerializationProxy.Write(this, info);
+    }
     public enum FontWeight { Unset = 0, Thin = 1, Ultralight = 2, Light = 3, Normal = 4, Medium = 5, Semibold = 6, Bold = 7, Ultrabold = 8, Heavy = 9 }
     public enum FontStyle { Unset = 0, Upright = 1, Italic = 2, Oblique = 3 }
     public enum FontStretch { Unset = 0, Ultracondensed = 1, Extracondensed = 2, Condensed = 3, Semicondensed = 4, Medium = 5, Semiexpanded = 6, Expanded = 7, Extraexpanded = 8, Ultraexpanded = 9 }
@@ -67,6 +72,8 @@ namespace Rhino.DocObjects
     }
 
     public string FamilyName { get; }
+    /// <summary>The name of the family the regular, bold, italic and bold italic faces share.</summary>
+    public string QuartetName => FamilyName;
     public string FaceName => FamilyName;
     /// <summary>The name the font is asked for by (its LOGFONT face name).</summary>
     public string LogfontName => FamilyName;

@@ -181,6 +181,30 @@ namespace Rhino.DocObjects
     public int MeshCount(MeshType meshType, MeshingParameters parameters) { return GetMeshes(meshType).Length; }
     public int CreateMeshes(MeshType meshType, MeshingParameters parameters, bool ignoreCustomParameters) { return GetMeshes(meshType).Length; }
     public bool GripsOn { get; set; }
+    /// <summary>The object's grips while they are on (control points of curves, vertices of meshes, points of clouds), else null.</summary>
+    public GripObject[] GetGrips()
+    {
+      if (!GripsOn) return null;
+      Guid classId; Point3d[] points;
+      switch (m_geometry)
+      {
+        case Curve c: var nc = c.ToNurbsCurve(); points = new Point3d[nc.Points.Count]; for (int i = 0; i < points.Length; i++) points[i] = nc.Points[i].Location; classId = new Guid("FB76E748-B85A-4C1F-AB12-14B7ADF20EAA"); break;
+        case Mesh m: points = m.Vertices.ToPoint3dArray(); classId = new Guid("637FC265-058E-4a2b-A58E-4E19840A1C4C"); break;
+        case PointCloud pc: points = pc.GetPoints(); classId = new Guid("AB1E8666-80AB-44ca-A7DA-AAB676B275D7"); break;
+        default: return new GripObject[0];
+      }
+      var grips = new GripObject[points.Length];
+      for (int i = 0; i < points.Length; i++) grips[i] = new GripObject(Id, i, points[i]) { ClassId = classId };
+      return grips;
+    }
+    /// <summary>The parts of a composite object as objects of their own (the faces of a polysurface), or null when it has none.</summary>
+    public RhinoObject[] GetSubObjects()
+    {
+      if (!(m_geometry is Brep brep) || brep.Faces.Count < 2) return null;
+      var parts = new List<RhinoObject>();
+      foreach (var face in brep.Faces) parts.Add(new BrepObject { m_geometry = face.DuplicateFace(false), m_attributes = m_attributes });
+      return parts.ToArray();
+    }
 
     [Flags]
     public enum ObjectFrameFlags { None = 0 }

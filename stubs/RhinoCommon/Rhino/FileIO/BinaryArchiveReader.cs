@@ -14,6 +14,12 @@ namespace Rhino.FileIO
     public bool ReadBool() { return m_reader.ReadBoolean(); }
     public string ReadString() { return m_reader.ReadString(); }
     public System.Guid ReadGuid() { return new System.Guid(m_reader.ReadBytes(16)); }
+    public System.Guid[] ReadGuidArray()
+    {
+      var ids = new System.Guid[m_reader.ReadInt32()];
+      for (int i = 0; i < ids.Length; i++) ids[i] = ReadGuid();
+      return ids;
+    }
     public bool ReadErrorOccured => false;
   }
 }

@@ -18,6 +18,13 @@ namespace Rhino.FileIO
     public void WriteBool(bool value) { m_writer.Write(value); }
     public void WriteString(string value) { m_writer.Write(value ?? string.Empty); }
     public void WriteGuid(System.Guid value) { m_writer.Write(value.ToByteArray()); }
+    /// <summary>A count, then each id.</summary>
+    public void WriteGuidArray(System.Collections.Generic.IEnumerable<System.Guid> value)
+    {
+      var ids = new System.Collections.Generic.List<System.Guid>(value ?? new System.Guid[0]);
+      m_writer.Write(ids.Count);
+      foreach (var id in ids) WriteGuid(id);
+    }
     public bool WriteErrorOccured => false;
   }
 }

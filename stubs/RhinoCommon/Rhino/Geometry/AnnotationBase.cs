@@ -72,6 +72,10 @@ namespace Rhino.Geometry
     string m_text = string.Empty;
     public string PlainText { get { return m_text; } set { m_text = value ?? string.Empty; } }
     public string PlainTextWithFields => m_text;
+    /// <summary>The text in runs: here one run holding the whole text in the annotation's font.</summary>
+    public DocObjects.TextRun[] GetTextRuns() { return string.IsNullOrEmpty(m_text) ? new DocObjects.TextRun[0] : new[] { new DocObjects.TextRun(m_text, Font) }; }
+    /// <summary>The font of the first character: the annotation's font, as the text has one run.</summary>
+    public Font FirstCharFont => Font;
     public string TextFormula { get; set; }
     public string RichText { get { return PlainTextToRtf(m_text); } set { m_text = RtfToPlainText(value); } }
     public bool TextIsWrapped { get; set; }

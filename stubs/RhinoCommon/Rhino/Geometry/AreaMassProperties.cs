@@ -10,9 +10,9 @@ namespace Rhino.Geometry
   {
     AreaMassProperties(double area, Point3d centroid) { Area = area; Centroid = centroid; }
 
-    public double Area { get; }
+    public double Area { get; private set; }
     public double AreaError => 0.0;
-    public Point3d Centroid { get; }
+    public Point3d Centroid { get; private set; }
     public Vector3d CentroidError => Vector3d.Zero;
     public void Dispose() { }
 
@@ -30,6 +30,31 @@ namespace Rhino.Geometry
     public Vector3d CentroidCoordinatesMomentsOfInertia { get { var m = CentroidCoordinatesSecondMoments; return new Vector3d(m.Y + m.Z, m.Z + m.X, m.X + m.Y); } }
     public Vector3d CentroidCoordinatesMomentsOfInertiaError => Vector3d.Zero;
     public Vector3d CentroidCoordinatesRadiiOfGyration { get { var i = CentroidCoordinatesMomentsOfInertia; return new Vector3d(Math.Sqrt(Math.Max(0, i.X) / Area), Math.Sqrt(Math.Max(0, i.Y) / Area), Math.Sqrt(Math.Max(0, i.Z) / Area)); } }
+
+    /// <summary>The properties of the weighted union: areas and second moments add with their weights, the centroid is the weighted mean.</summary>
+    public static AreaMassProperties WeightedSum(IEnumerable<AreaMassProperties> massProperties, IEnumerable<double> weights)
+    {
+      var mps = massProperties.ToArray(); var ws = weights.ToArray();
+      if (mps.Length == 0 || mps.Length != ws.Length || mps.Any(m => m == null)) return null;
+      var result = new AreaMassProperties(0, Point3d.Origin);
+      for (int i = 0; i < mps.Length; i++) result.Add(mps[i], ws[i]);
+      return result;
+    }
+    /// <summary>Adds the other properties to these (as of the union of both).</summary>
+    public bool Sum(AreaMassProperties summand)
+    {
+      if (summand == null) return false;
+      Add(summand, 1.0);
+      return true;
+    }
+    void Add(AreaMassProperties other, double weight)
+    {
+      double a = Area + weight * other.Area;
+      if (a != 0)
+        Centroid = new Point3d((Area * Centroid.X + weight * other.Area * other.Centroid.X) / a, (Area * Centroid.Y + weight * other.Area * other.Centroid.Y) / a, (Area * Centroid.Z + weight * other.Area * other.Centroid.Z) / a);
+      Area = a;
+      m_originSecond += other.m_originSecond * weight;
+    }
 
     /// <summary>Area and centroid of triangles; the area is the sum of the triangles' areas.</summary>
     static AreaMassProperties FromTriangles(IEnumerable<(Point3d a, Point3d b, Point3d c)> triangles)

@@ -32,6 +32,8 @@ namespace Rhino.Geometry
       }
       return result.ToArray();
     }
+    /// <summary>One trim per face that uses the edge.</summary>
+    public int TrimCount => AdjacentFaces().Length;
     public EdgeAdjacency Valence { get { int n = AdjacentFaces().Length; return n == 1 ? EdgeAdjacency.Naked : n == 2 ? EdgeAdjacency.Interior : n > 2 ? EdgeAdjacency.NonManifold : EdgeAdjacency.None; } }
   }
 }

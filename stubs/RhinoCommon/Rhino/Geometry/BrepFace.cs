@@ -28,6 +28,8 @@ namespace Rhino.Geometry
     }
     public Brep Brep => m_brep;
     public int FaceIndex => m_index;
+    /// <summary>Each face has its own surface (Brep.Surfaces), at the face's index.</summary>
+    public int SurfaceIndex => m_index;
     // The meshes set on the faces of each brep, by face and kind.
     static readonly System.Runtime.CompilerServices.ConditionalWeakTable<Brep, System.Collections.Generic.Dictionary<(int, MeshType), Mesh>> s_meshes =
       new System.Runtime.CompilerServices.ConditionalWeakTable<Brep, System.Collections.Generic.Dictionary<(int, MeshType), Mesh>>();

@@ -9,6 +9,8 @@ namespace Rhino.Geometry
     Plane m_plane;
     double m_radius;
     public Circle(double radius) : this(Plane.WorldXY, radius) { }
+    /// <summary>The circle the arc lies on.</summary>
+    public Circle(Arc arc) { m_plane = arc.Plane; m_radius = arc.Radius; }
     public Circle(Plane plane, double radius) { m_plane = plane; m_radius = radius; }
     public Circle(Point3d center, double radius) { m_plane = Plane.WorldXY; m_plane.Origin = center; m_radius = radius; }
     public Circle(Plane plane, Point3d center, double radius) { m_plane = plane; m_plane.Origin = center; m_radius = radius; }

@@ -10,6 +10,8 @@ namespace Rhino.Geometry
     List<Guid> m_viewports = new List<Guid>();
 
     public ClippingPlaneSurface(Plane plane) : base(plane, new Interval(-1, 1), new Interval(-1, 1)) { }
+    /// <summary>A clipping plane on the plane surface's plane, over its domain.</summary>
+    public ClippingPlaneSurface(PlaneSurface surface) : base(surface.Plane, surface.Domain(0), surface.Domain(1)) { }
     public ClippingPlaneSurface(Plane plane, Interval xExtents, Interval yExtents) : base(plane, xExtents, yExtents) { }
 
     public override DocObjects.ObjectType ObjectType => DocObjects.ObjectType.ClipPlane;

@@ -3,6 +3,7 @@ using System;
 
 namespace Rhino.Geometry
 {
+  [Serializable]
   public struct ComponentIndex : IEquatable<ComponentIndex>
   {
     public ComponentIndex(ComponentIndexType type, int index) { ComponentIndexType = type; Index = index; }

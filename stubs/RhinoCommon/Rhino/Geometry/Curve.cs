@@ -211,6 +211,7 @@ namespace Rhino.Geometry
     public virtual bool TryGetPolyline(out Polyline polyline) { polyline = null; return false; }
     public virtual bool IsArc() { return false; }
     public virtual bool TryGetArc(out Arc arc) { arc = new Arc(); return false; }
+    public bool TryGetArc(out Arc arc, double tolerance) { return TryGetArc(out arc); }
     public bool IsCircle() { return TryGetArc(out Arc a) && a.IsCircle; }
     public bool TryGetCircle(out Circle circle)
     {
@@ -238,6 +239,7 @@ namespace Rhino.Geometry
 
     public virtual bool Reverse() { return false; }
     public Curve DuplicateCurve() { return (Curve)Duplicate(); }
+    public Curve ProjectToPlane(Plane plane) { return ProjectToPlane(this, plane); }
     /// <summary>A copy projected onto the plane along its normal.</summary>
     public static Curve ProjectToPlane(Curve curve, Plane plane)
     {
@@ -421,6 +423,31 @@ namespace Rhino.Geometry
     }
     public static Curve CreateInterpolatedCurve(IEnumerable<Point3d> points, int degree, CurveKnotStyle knots) { return CreateInterpolatedCurve(points, degree, knots, Vector3d.Unset, Vector3d.Unset); }
     public static Curve CreateInterpolatedCurve(IEnumerable<Point3d> points, int degree) { return CreateInterpolatedCurve(points, degree, CurveKnotStyle.Uniform); }
+    /// <summary>A catenary (hanging chain) from start to end that sags along vertical and passes through the point; null when none does.
+    /// The curve interpolates stencilDivisionCount + 1 points of the exact catenary (at equal arc lengths, or equal horizontal steps).</summary>
+    public static NurbsCurve CreateCatenaryCurveThroughPoint(Point3d start, Point3d end, Vector3d vertical, Point3d point, bool useEqualLengths, int stencilDivisionCount, out Point3d apex, out double parameter, out double length, out double maxDeflection)
+    {
+      return CatenarySolver.ThroughPoint(start, end, vertical, point, useEqualLengths, stencilDivisionCount, out apex, out parameter, out length, out maxDeflection);
+    }
+    /// <summary>A catenary of the length from start to end; null when the length is not longer than the chord.</summary>
+    public static NurbsCurve CreateCatenaryCurveFromLength(Point3d start, Point3d end, Vector3d vertical, double curveLength, bool useEqualLengths, int stencilDivisionCount, out Point3d apex, out double parameter, out double length, out double maxDeflection)
+    {
+      var curve = CatenarySolver.FromLength(start, end, vertical, curveLength, useEqualLengths, stencilDivisionCount, out apex, out parameter, out maxDeflection);
+      length = curve == null ? 0 : curveLength;
+      return curve;
+    }
+    /// <summary>A catenary of the parameter (y = a cosh(x / a)) from start to end.</summary>
+    public static NurbsCurve CreateCatenaryCurveFromParameter(Point3d start, Point3d end, Vector3d vertical, double catenaryParameter, bool useEqualLengths, int stencilDivisionCount, out Point3d apex, out double parameter, out double length, out double maxDeflection)
+    {
+      var curve = CatenarySolver.FromParameter(start, end, vertical, catenaryParameter, useEqualLengths, stencilDivisionCount, out apex, out length, out maxDeflection);
+      parameter = curve == null ? 0 : catenaryParameter;
+      return curve;
+    }
+    /// <summary>A catenary from start to end whose lowest point lies at the height of the apex point.</summary>
+    public static NurbsCurve CreateCatenaryCurveFromApex(Point3d start, Point3d end, Vector3d vertical, Point3d apexPoint, bool useEqualLengths, int stencilDivisionCount, out Point3d apex, out double parameter, out double length, out double maxDeflection)
+    {
+      return CatenarySolver.FromApex(start, end, vertical, apexPoint, useEqualLengths, stencilDivisionCount, out apex, out parameter, out length, out maxDeflection);
+    }
     /// <summary>
     /// A curve from the end of curveA to the start of curveB: a line for positional continuity,
     /// else a cubic leaving and arriving along the end tangents, bulges scaling the tangent arms.

@@ -8,6 +8,8 @@ namespace Rhino.Geometry
   public abstract class Dimension : AnnotationBase
   {
     protected Dimension() { }
+    /// <summary>The detail the dimension measures through, or empty when it measures the model.</summary>
+    public System.Guid DetailMeasured { get; set; }
 
     /// <summary>The measured value (length, radius or angle in degrees).</summary>
     public abstract double NumericValue { get; }

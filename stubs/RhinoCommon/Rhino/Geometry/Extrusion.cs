@@ -31,6 +31,13 @@ namespace Rhino.Geometry
       p.Origin = m_frame.Origin + m_frame.ZAxis * (m_length * s);
       return Geometry.Transform.PlaneToPlane(Plane.WorldXY, p);
     }
+    /// <summary>The profile at the bottom (ExtrusionBottomProfile) or top (ExtrusionTopProfile) of the path.</summary>
+    public Curve Profile3d(ComponentIndex ci)
+    {
+      if (ci.ComponentIndexType == ComponentIndexType.ExtrusionBottomProfile) return Profile3d(ci.Index, 0);
+      if (ci.ComponentIndexType == ComponentIndexType.ExtrusionTopProfile) return Profile3d(ci.Index, 1);
+      return null;
+    }
     public Curve Profile3d(int profileIndex, double s)
     {
       if (m_profile2d == null || profileIndex != 0) return null;
@@ -125,16 +132,21 @@ namespace Rhino.Geometry
     }
 
     Interval ProfileDomain => m_profile2d?.Domain ?? new Interval(0, 1);
-    public override Interval Domain(int direction) { return direction == 0 ? (m_du ?? ProfileDomain) : (m_dv ?? new Interval(0, m_length)); }
+    bool m_transposed; // u and v swapped
+    /// <summary>A copy with u and v swapped.</summary>
+    public override Surface Transpose(bool setTransposedFlag) { var e = (Extrusion)Duplicate(); e.m_transposed = !m_transposed; return e; }
+    public override Interval Domain(int direction) { if (m_transposed) direction = 1 - direction; return direction == 0 ? (m_du ?? ProfileDomain) : (m_dv ?? new Interval(0, m_length)); }
     public override bool SetDomain(int direction, Interval domain)
     {
       if (!domain.IsIncreasing) return false;
+      if (m_transposed) direction = 1 - direction;
       if (direction == 0) m_du = domain; else m_dv = domain;
       return true;
     }
     internal override Point3d Evaluate(double u, double v)
     {
       if (m_profile2d == null) return Point3d.Unset;
+      if (m_transposed) { var w = u; u = v; v = w; }
       double t = m_du.HasValue ? ProfileDomain.ParameterAt(m_du.Value.NormalizedParameterAt(u)) : u;
       double s = m_dv.HasValue ? m_dv.Value.NormalizedParameterAt(v) : (m_length > 0 ? v / m_length : 0);
       return GetProfileTransformation(s) * m_profile2d.PointAt(t);

@@ -130,6 +130,7 @@ namespace Rhino.Geometry
       m_normals = new List<Vector3f>(other.m_normals); m_face_normals = new List<Vector3f>(other.m_face_normals);
       m_colors = new List<System.Drawing.Color>(other.m_colors);
       m_tcs = new List<Point2f>(other.m_tcs);
+      m_ngons = new List<MeshNgon>(other.m_ngons);
     }
 
     public void Append(Mesh other)
@@ -152,6 +153,7 @@ namespace Rhino.Geometry
       foreach (var i in used) { map[i] = verts.Count; verts.Add(m_vertices[i]); }
       m_faces = m_faces.Select(f => new MeshFace(map[f.A], map[f.B], map[f.C], map[f.D])).ToList();
       m_vertices = verts;
+      RemapNgonVertices(i => map[i]);
       if (m_normals.Count > 0) Normals.ComputeNormals();
       if (m_colors.Count > 0) m_colors.Clear();
       return true;
@@ -170,6 +172,7 @@ namespace Rhino.Geometry
       }
       m_vertices = verts;
       m_faces = m_faces.Select(f => new MeshFace(map[f.A], map[f.B], map[f.C], map[f.D])).ToList();
+      RemapNgonVertices(i => map[i]);
       if (m_normals.Count > 0) Normals.ComputeNormals();
     }
     public bool UnifyNormals() { return true; }
@@ -342,6 +345,19 @@ namespace Rhino.Geometry
       m.Normals.ComputeNormals();
       return m;
     }
+    /// <summary>A fan over the closed planar boundary: its polyline, or 64 segments along a smooth curve.</summary>
+    public static Mesh CreateFromPlanarBoundary(Curve boundary, MeshingParameters parameters, double tolerance)
+    {
+      if (boundary == null || !boundary.IsClosed) return null;
+      if (!boundary.TryGetPolyline(out Polyline pl))
+      {
+        var d = boundary.Domain;
+        pl = new Polyline();
+        for (int i = 0; i < 64; i++) pl.Add(boundary.PointAt(d.ParameterAt(i / 64.0)));
+        pl.Add(pl[0]);
+      }
+      return CreateFromClosedPolyline(pl);
+    }
     /// <summary>A fan of triangles over a closed convex (or star-shaped about its first point) polyline.</summary>
     public static Mesh CreateFromClosedPolyline(Polyline polyline)
     {
@@ -349,6 +365,8 @@ namespace Rhino.Geometry
       var m = new Mesh();
       for (int i = 0; i < polyline.Count - 1; i++) m.m_vertices.Add(polyline[i]);
       for (int i = 1; i + 1 < m.m_vertices.Count; i++) m.Faces.AddFace(0, i, i + 1);
+      // The fan is one polygon of the mesh: an n-gon of its faces, bounded by the polyline's corners.
+      if (m.m_faces.Count > 1) m.Ngons.AddNgon(MeshNgon.Create(Enumerable.Range(0, m.m_vertices.Count).ToList(), Enumerable.Range(0, m.m_faces.Count).ToList()));
       m.Normals.ComputeNormals();
       return m;
     }

@@ -46,6 +46,8 @@ namespace Rhino.Geometry
       for (int i = index; i < index + Degree; i++) sum += m_knots[i];
       return sum / Degree;
     }
+    /// <summary>The curve point at the Greville abscissa of control point index.</summary>
+    public Point3d GrevillePoint(int index) { return PointAt(GrevilleParameter(index)); }
     internal override IEnumerable<double> BreakParameters()
     {
       var d = Domain;

@@ -12,6 +12,8 @@ namespace Rhino.Geometry
 
     public PlaneSurface() { m_plane = Plane.WorldXY; m_x = new Interval(0, 1); m_y = new Interval(0, 1); }
     public PlaneSurface(Plane plane, Interval xExtents, Interval yExtents) { m_plane = plane; m_x = xExtents; m_y = yExtents; }
+    /// <summary>A unit square of the plane (extents 0 to 1 along its axes).</summary>
+    public PlaneSurface(Plane plane) : this(plane, new Interval(0, 1), new Interval(0, 1)) { }
 
     /// <summary>A plane surface through the plane's origin covering the box's projection onto the plane.</summary>
     public static PlaneSurface CreateThroughBox(Plane plane, BoundingBox box)

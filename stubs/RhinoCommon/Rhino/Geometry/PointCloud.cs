@@ -18,6 +18,22 @@ namespace Rhino.Geometry
 
     public PointCloud() { }
     public PointCloud(IEnumerable<Point3d> points) { m_points.AddRange(points); }
+    /// <summary>A cloud of the mesh vertices, with their normals and colours where the mesh has them.</summary>
+    public static PointCloud CreateFromMesh(Mesh mesh)
+    {
+      if (mesh == null) return null;
+      var pc = new PointCloud();
+      int n = mesh.m_vertices.Count;
+      bool normals = mesh.m_normals.Count == n, colors = mesh.m_colors.Count == n;
+      for (int i = 0; i < n; i++)
+      {
+        if (normals && colors) pc.Add(mesh.m_vertices[i], (Vector3d)mesh.m_normals[i], mesh.m_colors[i]);
+        else if (normals) pc.Add(mesh.m_vertices[i], (Vector3d)mesh.m_normals[i]);
+        else if (colors) pc.Add(mesh.m_vertices[i], mesh.m_colors[i]);
+        else pc.Add(mesh.m_vertices[i]);
+      }
+      return pc;
+    }
     public PointCloud(PointCloud other)
     {
       m_points.AddRange(other.m_points); m_normals.AddRange(other.m_normals); m_colors.AddRange(other.m_colors);

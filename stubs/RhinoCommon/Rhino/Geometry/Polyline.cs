@@ -32,6 +32,23 @@ namespace Rhino.Geometry
       return Point3d.Interpolate(this[i], this[i + 1], t - i);
     }
     public Line SegmentAt(int index) { return new Line(this[index], this[index + 1]); }
+    /// <summary>Drops the points between segments that run on within angleTolerance (also the seam of a
+    /// closed polyline when includeSeam); returns how many points were removed.</summary>
+    public int MergeColinearSegments(double angleTolerance, bool includeSeam)
+    {
+      int removed = 0;
+      bool Straight(Point3d a, Point3d b, Point3d c) { return Vector3d.VectorAngle(b - a, c - b) <= angleTolerance; }
+      for (int i = 1; i < Count - 1; )
+      {
+        if (Straight(this[i - 1], this[i], this[i + 1])) { RemoveAt(i); removed++; }
+        else i++;
+      }
+      if (includeSeam && IsClosed && Count > 4 && Straight(this[Count - 2], this[0], this[1]))
+      {
+        RemoveAt(0); this[Count - 1] = this[0]; removed++;
+      }
+      return removed;
+    }
     public Line[] GetSegments()
     {
       var lines = new Line[SegmentCount];

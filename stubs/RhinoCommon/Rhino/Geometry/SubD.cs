@@ -63,7 +63,21 @@ namespace Rhino.Geometry
     public bool SurfaceMeshCacheExists(bool textureCoordinatesExist, bool curvatureExists, bool colorsExist) { return false; }
     public bool IsSolid => m_net != null && m_net.IsClosed;
     public Collections.SubDVertexList Vertices => new Collections.SubDVertexList(this);
+    public Collections.SubDEdgeList Edges => new Collections.SubDEdgeList(this);
     public int FaceCount => m_net?.Faces.Count ?? 0;
+    /// <summary>The vertex, edge or face the index names, or null when the object has no such component.</summary>
+    public SubDComponent ComponentFromComponentIndex(ComponentIndex componentIndex)
+    {
+      int count;
+      switch (componentIndex.ComponentIndexType)
+      {
+        case ComponentIndexType.SubdVertex: count = Vertices.Count; break;
+        case ComponentIndexType.SubdEdge: count = Edges.Count; break;
+        case ComponentIndexType.SubdFace: count = FaceCount; break;
+        default: return null;
+      }
+      return componentIndex.Index >= 0 && componentIndex.Index < count ? new SubDComponent(componentIndex) : null;
+    }
     /// <summary>The closest point on the control net (the limit surface is not evaluated); false when none lies within maximumDistance (0: no limit).</summary>
     public bool ClosestPoint(Point3d point, out Point3d closestPoint, out SubDComponentParameter sdComponentParameter, double maximumDistance)
     {

@@ -8,6 +8,8 @@ namespace Rhino.Geometry
     internal SubDVertex(SubD parent, int index) { m_parent = parent; m_index = index; }
     public int Index => m_index;
     public uint Id => (uint)(m_index + 1);
+    /// <summary>The limit surface is not evaluated here: the control net point.</summary>
+    public Point3d SurfacePoint() { return ControlNetPoint; }
     public Point3d ControlNetPoint
     {
       get { return m_parent.m_net.Vertices.Point3dAt(m_index); }

@@ -139,9 +139,13 @@ namespace Rhino.Geometry
       return new PolylineCurve(pts);
     }
     public Surface DuplicateSurface() { return (Surface)Duplicate(); }
+    /// <summary>A copy with u and v swapped; null where the surface type cannot swap them.</summary>
+    public virtual Surface Transpose(bool setTransposedFlag) { return null; }
     /// <summary>Only planar rectangles have a boundary representation here.</summary>
     public virtual Brep ToBrep() { return null; }
     /// <summary>The NURBS form; null for surfaces that have none here.</summary>
     public virtual NurbsSurface ToNurbsSurface() { return null; }
+    /// <summary>0 when the surface has no NURBS form, 1 when it is one, 2 when it converts to one.</summary>
+    public int HasNurbsForm() { return this is NurbsSurface ? 1 : ToNurbsSurface() != null ? 2 : 0; }
   }
 }

@@ -31,6 +31,14 @@ namespace Rhino.Render
     public virtual string TypeDescription => TypeName;
     internal abstract string Kind { get; }
     public string DisplayName => Name;
+    /// <summary>Opens the content in the host's modal content editor: there is no editor here, so the edit is cancelled (null).</summary>
+    public RenderContent Edit() { return null; }
+    /// <summary>The content's icon at the size: nothing is rendered here, so a blank image.</summary>
+    public bool Icon(System.Drawing.Size size, out System.Drawing.Bitmap bitmap)
+    {
+      bitmap = size.Width > 0 && size.Height > 0 ? new System.Drawing.Bitmap(size.Width, size.Height) : null;
+      return bitmap != null;
+    }
     public Fields.FieldDictionary Fields { get; }
 
     RenderContentStyles m_styles;

@@ -56,6 +56,7 @@ namespace Rhino.Runtime
       return System.IO.Path.Combine(root, "Host", "packages", RhinoApp.ExeVersion + ".0");
     }
     public static System.Reflection.Assembly LoadAssemblyFromName(string name) { return System.Reflection.Assembly.Load(name); }
+    public static System.Reflection.Assembly LoadAssemblyFromName(System.Reflection.AssemblyName name) { return System.Reflection.Assembly.Load(name); }
     public static void ClearFpuExceptionStatus() { }
     /// <summary>OLE busy alerts do not occur here.</summary>
     public static void DisplayOleAlerts(bool display) { }

@@ -12,6 +12,12 @@ namespace Rhino.Runtime
       return settings == null ? IntPtr.Zero : GCHandle.ToIntPtr(GCHandle.Alloc(settings));
     }
 
+    /// <summary>A handle to the object, read back by the host's native calls.</summary>
+    public static IntPtr RhinoObjectConstPointer(DocObjects.RhinoObject rhinoObject)
+    {
+      return rhinoObject == null ? IntPtr.Zero : GCHandle.ToIntPtr(GCHandle.Alloc(rhinoObject));
+    }
+
     public static Display.ViewCaptureSettings ViewCaptureFromPointer(IntPtr ptr)
     {
       return ptr == IntPtr.Zero ? null : GCHandle.FromIntPtr(ptr).Target as Display.ViewCaptureSettings;

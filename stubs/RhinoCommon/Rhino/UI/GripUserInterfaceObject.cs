@@ -24,9 +24,14 @@ namespace Rhino.UI
     /// <summary>Called while the grip is dragged to a new model point; the base moves the grip there.</summary>
     protected virtual void OnDrag(Point3d newLocation, MouseState mouse) { GripLocation = newLocation; }
 
-    /// <summary>Drags the grip to the point, as a press, a move and a release of the left button over it.</summary>
+    Curve m_constraint;
+    /// <summary>Keeps the grip on the curve while it is dragged.</summary>
+    public bool Constrain(Curve curve) { m_constraint = curve; return curve != null; }
+
+    /// <summary>Drags the grip to the point (on the constraint curve, when there is one), as a press, a move and a release of the left button over it.</summary>
     public void PerformDrag(Point3d newLocation)
     {
+      if (m_constraint != null && m_constraint.ClosestPoint(newLocation, out double t)) newLocation = m_constraint.PointAt(t);
       var state = new MouseState(MouseButton.Left, System.Drawing.Point.Empty, null) { IsOver = true };
       OnMouseDown(state); OnMouseMove(state); OnDrag(newLocation, state); OnMouseUp(state);
     }

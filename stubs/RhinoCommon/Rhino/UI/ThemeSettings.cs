@@ -60,6 +60,20 @@ namespace Rhino.UI
       public Color Divider { get; } = C(unchecked((int)0xFFD9D9D9));
       public TabColors Tab { get; } = new TabColors();
       public TextColors Text { get; } = new TextColors();
+      /// <summary>Every setting of the content theme by its dotted path (for example "Button.Enabled.Background"), with its value.</summary>
+      public System.Collections.Generic.IEnumerable<(string Id, object Value)> Enumerate() { return Walk(this, null); }
+    }
+    static System.Collections.Generic.IEnumerable<(string Id, object Value)> Walk(object group, string prefix)
+    {
+      foreach (var p in group.GetType().GetProperties())
+      {
+        var value = p.GetValue(group);
+        string id = prefix == null ? p.Name : prefix + "." + p.Name;
+        if (value != null && value.GetType().DeclaringType == typeof(ThemeSettings))
+          foreach (var inner in Walk(value, id)) yield return inner;
+        else
+          yield return (id, value);
+      }
     }
 
     /// <summary>Raised when the theme changes (it never does in this host).</summary>

@@ -4,5 +4,7 @@ namespace Rhino.UI
   public static class RhinoEtoExtensions
   {
     public static void UseRhinoStyle(this Eto.Forms.Window window) { if (window != null) window.Style = "RhinoStyle"; }
+    /// <summary>Keeps the grid from scrolling sideways: its columns fill its width (nothing to draw here).</summary>
+    public static void DisableHorizontalScrollbar(this Eto.Forms.Grid grid) { }
   }
 }

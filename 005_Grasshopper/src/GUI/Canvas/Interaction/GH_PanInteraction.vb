@@ -67,7 +67,7 @@ Namespace Grasshopper.GUI.Canvas.Interaction
       If Not IsActive Then
         MyBase.RespondToMouseMove(sender, e)
       End If
-      If m_active = False Then Return GH_ObjectResponse.Ignore
+      If m_IsActive = False Then Return GH_ObjectResponse.Ignore
       If m_preventUpdate = True Then Return GH_ObjectResponse.Ignore
 
       If m_newCursor = False Then

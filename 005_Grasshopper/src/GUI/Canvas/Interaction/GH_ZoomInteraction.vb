@@ -12,7 +12,7 @@ Namespace Grasshopper.GUI.Canvas.Interaction
 
     Private ReadOnly _target As Vector2f
     Private ReadOnly _zoomOriginal As Single
-    Private ReadOnly _anchor As Point
+    Private ReadOnly _anchor As Drawing.Point
     Private _anchorY As Integer
 
 
@@ -36,7 +36,7 @@ Namespace Grasshopper.GUI.Canvas.Interaction
     Protected Sub WrapCursor()
       _preventUpdate = True
 
-      Dim p00 As Point = Owner.PointToScreen(New Point(0, 0))
+      Dim p00 As Drawing.Point = Owner.PointToScreen(New Drawing.Point(0, 0))
       Dim srect As New Rectangle(p00.X, p00.Y, Owner.Width, Owner.Height)
 
       Dim x As Integer = Cursor.Position.X
@@ -47,12 +47,12 @@ Namespace Grasshopper.GUI.Canvas.Interaction
         _wrapped = True
         _anchorY += srect.Height - 5
         y = srect.Bottom - 5
-        Cursor.Position = New Point(x, y)
+        Cursor.Position = New Drawing.Point(x, y)
       ElseIf y >= srect.Bottom Then
         _wrapped = True
         _anchorY -= srect.Height - 5
         y = srect.Top + 5
-        Cursor.Position = New Point(x, y)
+        Cursor.Position = New Drawing.Point(x, y)
       End If
 
       _preventUpdate = False
@@ -107,7 +107,7 @@ Namespace Grasshopper.GUI.Canvas.Interaction
       tfar_new.X *= scale
       tfar_new.Y *= scale
 
-      sender.Viewport.Target = New Point(Convert.ToInt32(_anchor.X + tfar_new.X), Convert.ToInt32(_anchor.Y + tfar_new.Y))
+      sender.Viewport.Target = New Drawing.Point(Convert.ToInt32(_anchor.X + tfar_new.X), Convert.ToInt32(_anchor.Y + tfar_new.Y))
 
       sender.Viewport.Zoom = fz_new
       sender.OnViewportChanged()

@@ -121,6 +121,7 @@ namespace Rhino.DocObjects.Tables
     public Guid AddExtrusion(Extrusion extrusion, ObjectAttributes attributes) { return Add(extrusion, attributes); }
     public Guid AddCentermark(Centermark centermark, ObjectAttributes attributes) { return Add(centermark, attributes); }
     public Guid AddLeader(Leader leader, ObjectAttributes attributes) { return Add(leader, attributes); }
+    public Guid AddLinearDimension(LinearDimension dimension) { return AddLinearDimension(dimension, null); }
     public Guid AddLinearDimension(LinearDimension dimension, ObjectAttributes attributes) { return Add(dimension, attributes); }
     public Guid AddAngularDimension(AngularDimension dimension, ObjectAttributes attributes) { return Add(dimension, attributes); }
     public Guid AddRadialDimension(RadialDimension dimension, ObjectAttributes attributes) { return Add(dimension, attributes); }

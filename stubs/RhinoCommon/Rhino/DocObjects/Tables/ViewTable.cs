@@ -37,16 +37,24 @@ namespace Rhino.DocObjects.Tables
     {
       return m_views.Where(v => v is Display.RhinoPageView ? includePageViews : includeStandardViews).ToArray();
     }
+    public Display.RhinoView[] GetViewList(Display.ViewTypeFilter filter)
+    {
+      return GetViewList((filter & Display.ViewTypeFilter.Model) != 0, (filter & Display.ViewTypeFilter.Page) != 0);
+    }
     public Display.RhinoPageView[] GetPageViews() { return m_views.OfType<Display.RhinoPageView>().ToArray(); }
     /// <summary>Adds a layout page of the size (in page units); a headless document has no views.</summary>
     public Display.RhinoPageView AddPageView(string title) { return AddPageView(title, 297, 210); }
-    public Display.RhinoPageView AddPageView(string title, double pageWidth, double pageHeight)
+    public Display.RhinoPageView AddPageView(string title, bool setActive) { return AddPageView(title, 297, 210, setActive); }
+    /// <summary>The new page becomes the active view (as on Windows).</summary>
+    public Display.RhinoPageView AddPageView(string title, double pageWidth, double pageHeight) { return AddPageView(title, pageWidth, pageHeight, true); }
+    public Display.RhinoPageView AddPageView(string title, double pageWidth, double pageHeight, bool setActive)
     {
       if (m_doc.IsHeadless) return null;
       if (string.IsNullOrEmpty(title)) title = "Page " + (GetPageViews().Length + 1);
       var page = new Display.RhinoPageView(m_doc, title) { PageWidth = pageWidth, PageHeight = pageHeight, PageNumber = GetPageViews().Length };
       m_views.Add(page);
       Display.RhinoView.RaiseCreate(page);
+      if (setActive) m_active = page;
       return page;
     }
     /// <summary>Adds a standard view with the projection; a headless document has no views.</summary>

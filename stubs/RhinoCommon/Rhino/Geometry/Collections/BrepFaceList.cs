@@ -12,6 +12,8 @@ namespace Rhino.Geometry.Collections
     public BrepFace this[int index] => new BrepFace(m_brep, index);
     /// <summary>Faces are planar polygons here, which have no kinks: nothing to split.</summary>
     public bool SplitKinkyFaces() { return true; }
+    /// <summary>Faces are polygons that already end at their edges: nothing to shrink.</summary>
+    public bool ShrinkFaces() { return true; }
     public IEnumerator<BrepFace> GetEnumerator() { for (int i = 0; i < Count; i++) yield return this[i]; }
     IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
   }

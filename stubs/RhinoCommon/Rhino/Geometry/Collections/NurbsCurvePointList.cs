@@ -21,6 +21,7 @@ namespace Rhino.Geometry.Collections
       return true;
     }
     public bool SetPoint(int index, double x, double y, double z) { return SetPoint(index, new Point3d(x, y, z)); }
+    public bool SetPoint(int index, double x, double y, double z, double weight) { return SetPoint(index, new Point3d(x, y, z), weight); }
     public bool GetPoint(int index, out Point3d point) { point = new Point3d(m_curve.m_cv[index]); return true; }
     public double GetWeight(int index) { return m_curve.m_cv[index].W; }
     public bool SetWeight(int index, double weight)

@@ -20,6 +20,10 @@ namespace Rhino.Input.Custom
     public void AddSnapPoint(Point3d point) { m_snaps.Add(point); }
     public void AddSnapPoints(Point3d[] points) { m_snaps.AddRange(points); }
     public void ClearSnapPoints() { m_snaps.Clear(); }
+    /// <summary>Construction points are points the pick can snap to, kept with the snap points.</summary>
+    public void AddConstructionPoint(Point3d point) { m_snaps.Add(point); m_construction.Add(point); }
+    public void ClearConstructionPoints() { foreach (var p in m_construction) m_snaps.Remove(p); m_construction.Clear(); }
+    readonly List<Point3d> m_construction = new List<Point3d>();
     public void DrawLineFromPoint(Point3d startPoint, bool showDistanceInStatusBar) { }
     public void EnableDrawLineFromPoint(bool enable) { }
     public void PermitObjectSnap(bool permit) { }

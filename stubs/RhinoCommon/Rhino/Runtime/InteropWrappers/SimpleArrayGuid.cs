@@ -12,6 +12,8 @@ namespace Rhino.Runtime.InteropWrappers
     public SimpleArrayGuid() { m_handle = GCHandle.Alloc(this); }
     public SimpleArrayGuid(IEnumerable<Guid> values) : this() { if (values != null) m_items.AddRange(values); }
     public int Count => m_items.Count;
+    public void Append(Guid value) { m_items.Add(value); }
+    public Guid this[int index] => m_items[index];
     public IntPtr ConstPointer() { return GCHandle.ToIntPtr(m_handle); }
     public IntPtr NonConstPointer() { return GCHandle.ToIntPtr(m_handle); }
     public Guid[] ToArray() { return m_items.ToArray(); }

@@ -21,6 +21,11 @@ namespace Rhino.UI.Forms
       return page == null ? null : new[] { page };
     }
 
+    /// <summary>The PDF export dialog, accepted with its default pages.</summary>
+    public static List<ViewModels.PrintFileOptions> EtoExportPdf(uint documentSerialNumber, PersistentSettings settings) { return EtoExportPdfPrintOptions(documentSerialNumber, settings, false); }
+    /// <summary>The SVG export dialog, accepted with its default page.</summary>
+    public static Display.ViewCaptureSettings EtoExportSvg(uint documentSerialNumber, PersistentSettings settings) { return DefaultPage(documentSerialNumber, false); }
+
     static Display.ViewCaptureSettings DefaultPage(uint documentSerialNumber, bool selectedObjectsOnly)
     {
       var doc = RhinoDoc.FromRuntimeSerialNumber(documentSerialNumber);

@@ -6,7 +6,7 @@ namespace Rhino.UI.Controls
 {
   public class ControlGridLayout : Panel
   {
-    readonly StackLayout m_stack = new StackLayout { Orientation = Orientation.Horizontal };
+    protected readonly StackLayout m_stack = new StackLayout { Orientation = Orientation.Horizontal };
     public ControlGridLayout()
     {
       Items = new ObservableCollection<Control>();

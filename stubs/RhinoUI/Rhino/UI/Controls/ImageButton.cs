@@ -14,5 +14,7 @@ namespace Rhino.UI.Controls
       Image = Resources.Assets.Rhino.Eto.Icons.TryGet(resourceId, new Eto.Drawing.Size(16, 16));
     }
     public string ResourceId { get; set; }
+    /// <summary>Whether the icon is drawn with the host's overlay badge (nothing is drawn here).</summary>
+    public bool UseOverlayIcon { get; set; }
   }
 }

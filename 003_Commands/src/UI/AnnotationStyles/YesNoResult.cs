@@ -1,0 +1,12 @@
+// The same declaration stands in RhinoAppCommands.cs, which waits for the plug-in class; this file goes when that one comes in.
+namespace Commands.UI.AnnotationStyles
+{
+	enum YesNoResult
+	{
+		Yes,
+		YesToAll,
+		No,
+		NoToAll,
+		Cancel
+	}
+}

@@ -1,0 +1,17 @@
+// Stand-in for the host's window helpers: keeping a window on screen.
+using System;
+using Eto.Forms;
+
+namespace Rhino.UI.Internal.TabPanels
+{
+  public static class ExtensionMethods
+  {
+    /// <summary>Moves a window that starts off the top or left of the screen back onto it.</summary>
+    public static void ForceOnScreen(this Window window)
+    {
+      var location = window.Location;
+      if (location.X < 0 || location.Y < 0)
+        window.Location = new Eto.Drawing.Point(Math.Max(0, location.X), Math.Max(0, location.Y));
+    }
+  }
+}

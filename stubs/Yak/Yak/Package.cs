@@ -1,0 +1,10 @@
+// Stand-in for a package as the package server lists it: its name and latest version.
+namespace Yak
+{
+  public class Package
+  {
+    public string Name { get; set; }
+    public string Version { get; set; }
+    public string Description { get; set; }
+  }
+}

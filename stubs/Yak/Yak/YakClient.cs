@@ -1,0 +1,69 @@
+// Stand-in for the package manager client: queries its package sources and installs package files
+// (zip archives with a manifest.yml) into the package folder.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.IO.Compression;
+using System.Linq;
+using System.Threading.Tasks;
+
+namespace Yak
+{
+  public class YakClient
+  {
+    public YakClient(params IPackageRepository[] repositories)
+    {
+      Repositories = repositories ?? new IPackageRepository[0];
+      Package = new PackageEndpoint(this);
+      Version = new VersionEndpoint(this);
+    }
+
+    public IPackageRepository[] Repositories { get; }
+    /// <summary>The folder packages are installed into, one sub-folder per package and version.</summary>
+    public string PackageFolder { get; set; }
+    public PackageEndpoint Package { get; }
+    public VersionEndpoint Version { get; }
+
+    public event EventHandler<PackageInstalledEventArgs> PackageInstalled;
+
+    /// <summary>The packages of all sources matching the query, each name once.</summary>
+    public async Task<Package[]> Search(string query)
+    {
+      var found = new List<Package>();
+      foreach (var repository in Repositories)
+        foreach (var package in await repository.Search(query))
+          if (!found.Any(p => string.Equals(p.Name, package.Name, StringComparison.OrdinalIgnoreCase))) found.Add(package);
+      return found.ToArray();
+    }
+
+    /// <summary>Unpacks a package file into PackageFolder\name\version and raises PackageInstalled.</summary>
+    public void Install(string file)
+    {
+      if (string.IsNullOrEmpty(PackageFolder)) throw new YakException("No package folder is set");
+      string name = null, version = null;
+      using (var archive = ZipFile.OpenRead(file))
+      {
+        var manifest = archive.GetEntry("manifest.yml") ?? throw new YakException($"'{Path.GetFileName(file)}' holds no manifest.yml");
+        using (var reader = new StreamReader(manifest.Open()))
+        {
+          string line;
+          while ((line = reader.ReadLine()) != null)
+          {
+            if (line.StartsWith("name:")) name = line.Substring(5).Trim().Trim('"', '\'');
+            else if (line.StartsWith("version:")) version = line.Substring(8).Trim().Trim('"', '\'');
+          }
+        }
+        if (string.IsNullOrEmpty(name) || string.IsNullOrEmpty(version))
+          throw new YakException($"The manifest of '{Path.GetFileName(file)}' names no package name or version");
+
+        var packageFolder = Path.Combine(PackageFolder, name);
+        var isUpdate = Directory.Exists(packageFolder) && Directory.EnumerateDirectories(packageFolder).Any();
+        var target = Path.Combine(packageFolder, version);
+        if (Directory.Exists(target)) Directory.Delete(target, true);
+        Directory.CreateDirectory(target);
+        archive.ExtractToDirectory(target);
+        PackageInstalled?.Invoke(this, new PackageInstalledEventArgs(name, version, target, isUpdate));
+      }
+    }
+  }
+}
