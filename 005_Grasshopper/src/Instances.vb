@@ -269,6 +269,13 @@ Namespace Grasshopper
       Next
     End Sub
 
+    ''' <summary>
+    ''' Loads again the libraries that were loaded from memory; gives the names of those reloaded.
+    ''' </summary>
+    Public Shared Function ReloadMemoryAssemblies() As List(Of String)
+      Return ComponentServer.ReloadMemoryAssemblies()
+    End Function
+
     Private Shared m_markovChain As GH_MarkovChain
     Public Shared ReadOnly Property IsMarkovChain As Boolean
       Get

@@ -21,19 +21,19 @@ Public Class GalapagosFitnessLinker
     MyBase.New(canvas, e)
     m_source = source
     m_point = New PointF(Single.NaN, Single.NaN)
-    AddHandler m_canvas.CanvasPostPaintObjects, AddressOf Canvas_PostPaintObjects
+    AddHandler m_Owner.CanvasPostPaintObjects, AddressOf Canvas_PostPaintObjects
   End Sub
 
   Public Overrides Sub Destroy()
-    m_canvas.StopAutoPan()
-    RemoveHandler m_canvas.CanvasPostPaintObjects, AddressOf Canvas_PostPaintObjects
+    m_Owner.StopAutoPan()
+    RemoveHandler m_Owner.CanvasPostPaintObjects, AddressOf Canvas_PostPaintObjects
     MyBase.Destroy()
   End Sub
 
   Public Overrides Function RespondToMouseMove(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
     MyBase.RespondToMouseMove(sender, e)
 
-    If Not m_active Then Return GH_ObjectResponse.Ignore
+    If Not m_IsActive Then Return GH_ObjectResponse.Ignore
 
     Dim doc As GH_Document = sender.Document
     If doc Is Nothing Then Return GH_ObjectResponse.Ignore
@@ -66,7 +66,7 @@ NoTarget:
   Public Overrides Function RespondToMouseUp(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
     Instances.CursorServer.ResetCursor(sender)
 
-    If Not m_active Then Return GH_ObjectResponse.Release
+    If Not m_IsActive Then Return GH_ObjectResponse.Release
     If (m_target Is Nothing) Then Return GH_ObjectResponse.Release
 
     ' Undo is always recorded here, even when the target is already the current Output.
@@ -114,7 +114,7 @@ NoTarget:
         wire = GalapagosObjectAttributes.LinkedTargetWirePath(source, target)
       End If
 
-      If (wire IsNot Nothing) Then Canvas.Graphics.DrawPath(GalapagosObjectAttributes.TargetWire_Thick, wire)
+      If (wire IsNot Nothing) Then Owner.Graphics.DrawPath(GalapagosObjectAttributes.TargetWire_Thick, wire)
     Catch ex As Exception
 
     End Try

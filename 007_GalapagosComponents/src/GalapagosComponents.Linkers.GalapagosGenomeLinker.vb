@@ -28,12 +28,12 @@ Public Class GalapagosGenomeLinker
     MyBase.New(canvas, e)
     m_source = source
     m_point = New PointF(Single.NaN, Single.NaN)
-    AddHandler m_canvas.CanvasPostPaintObjects, AddressOf Canvas_PostPaintObjects
+    AddHandler m_Owner.CanvasPostPaintObjects, AddressOf Canvas_PostPaintObjects
   End Sub
 
   Public Overrides Sub Destroy()
-    RemoveHandler m_canvas.CanvasPostPaintObjects, AddressOf Canvas_PostPaintObjects
-    m_canvas.StopAutoPan()
+    RemoveHandler m_Owner.CanvasPostPaintObjects, AddressOf Canvas_PostPaintObjects
+    m_Owner.StopAutoPan()
     MyBase.Destroy()
   End Sub
 
@@ -46,15 +46,15 @@ Public Class GalapagosGenomeLinker
     Select Case (Control.ModifierKeys)
       Case Keys.Shift
         If (m_mode = LinkMode.Add) Then Exit Sub
-        Instances.CursorServer.AttachCursor(Canvas, "GH_AddGenome")
+        Instances.CursorServer.AttachCursor(Owner, "GH_AddGenome")
         m_mode = LinkMode.Add
       Case Keys.Control
         If (m_mode = LinkMode.Remove) Then Exit Sub
-        Instances.CursorServer.AttachCursor(Canvas, "GH_RemoveGenome")
+        Instances.CursorServer.AttachCursor(Owner, "GH_RemoveGenome")
         m_mode = LinkMode.Remove
       Case Else
         If (m_mode = LinkMode.Replace) Then Exit Sub
-        Instances.CursorServer.AttachCursor(Canvas, "GH_Genome")
+        Instances.CursorServer.AttachCursor(Owner, "GH_Genome")
         m_mode = LinkMode.Replace
     End Select
   End Sub
@@ -66,7 +66,7 @@ Public Class GalapagosGenomeLinker
     ' drag is inactive.
     FixCursor()
 
-    If Not m_active Then Return GH_ObjectResponse.Ignore
+    If Not m_IsActive Then Return GH_ObjectResponse.Ignore
 
     Dim doc As GH_Document = sender.Document
     If doc Is Nothing Then Return GH_ObjectResponse.Ignore
@@ -93,7 +93,7 @@ Public Class GalapagosGenomeLinker
   Public Overrides Function RespondToMouseUp(ByVal sender As Grasshopper.GUI.Canvas.GH_Canvas, ByVal e As Grasshopper.GUI.GH_CanvasMouseEvent) As Grasshopper.GUI.Canvas.GH_ObjectResponse
     Instances.CursorServer.ResetCursor(sender)
 
-    If Not m_active Then Return GH_ObjectResponse.Release
+    If Not m_IsActive Then Return GH_ObjectResponse.Release
     If (m_target Is Nothing) Then Return GH_ObjectResponse.Release
 
     ' The keys are read again at release, not taken from m_mode, so the outcome follows the keys
@@ -165,7 +165,7 @@ Public Class GalapagosGenomeLinker
       End If
 
       Dim wire As GraphicsPath = GalapagosObjectAttributes.SourceWirePath(gene, target)
-      If (wire IsNot Nothing) Then Canvas.Graphics.DrawPath(GalapagosObjectAttributes.SourceWire_Thick, wire)
+      If (wire IsNot Nothing) Then Owner.Graphics.DrawPath(GalapagosObjectAttributes.SourceWire_Thick, wire)
     Catch ex As Exception
 
     End Try

@@ -87,7 +87,7 @@ Public Class GalapagosEditor
         RemoveHandler Grasshopper.CentralSettings.PruderyLevelChanged, AddressOf PruderyLevelChanged
     End Sub
     Private Sub PruderyLevelChanged()
-        If (Grasshopper.CentralSettings.PruderyLevel <= GH_PruderyFilter.Obscure) Then
+        If (Grasshopper.CentralSettings.PruderyLevel <= GH_PruderyFilter.None) Then
             GA_SolverButton.Image = My.Resources.GA_Solver
         Else
             GA_SolverButton.Image = My.Resources.GA_Solver_Safe_

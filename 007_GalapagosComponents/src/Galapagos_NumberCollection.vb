@@ -34,6 +34,10 @@ Public Class Galapagos_NumberCollection
 
 #Region "Constructors"
 
+    Public Sub New()
+        MyBase.New(New GH_InstanceDescription("Number Collection", "Numbers", "A collection of numbers with a mutation range", "Params", "Util"))
+    End Sub
+
     Public Overrides Sub CreateAttributes()
         ' Swaps in the attributes that hide the input grip.
         m_attributes = New Galapagos_NumberCollectionAttributes(Me)

@@ -32,7 +32,7 @@ Public Class Galapagos_NumericSettingsUI
 
     Private Sub PruderyLevelChanged()
         Select Case Grasshopper.CentralSettings.PruderyLevel
-            Case GH_PruderyFilter.Strict, GH_PruderyFilter.Mild
+            Case GH_PruderyFilter.None, GH_PruderyFilter.Low
                 InbreedingLabel.Text = "Inbreeding"
             Case Else
                 InbreedingLabel.Text = "Gene blending"
@@ -189,7 +189,7 @@ Public Class Galapagos_NumericSettingsUI
         ' The level is read once at load. PruderyLevelChanged only relabels and does not rebuild
         ' these presets.
         Select Case Grasshopper.CentralSettings.PruderyLevel
-            Case GH_PruderyFilter.Mild, GH_PruderyFilter.Strict
+            Case GH_PruderyFilter.None, GH_PruderyFilter.Low
                 GA_Inbreeding.Presets.AddPreset("Incestuous", 90, "Genomes pick similar mates, incestuous mating might converge too quickly")
                 GA_Inbreeding.Presets.AddPreset("Ideal", 75, "Genomes pick mates that are not too different, not too similar")
                 GA_Inbreeding.Presets.AddPreset("Borderline", 50, "Genomes pick mates that are fairly different, use when the fitness landscape is rough")

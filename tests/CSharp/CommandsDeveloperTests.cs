@@ -291,6 +291,134 @@ namespace Tests
     }
 
     [Fact]
+    public void PropertiesGridShowsAndEditsTheSelectedObject()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = s.Doc.Objects.AddPoint(new Point3d(1, 2, 3));
+        var obj = s.Doc.Objects.FindId(id);
+        s.Run("TestGridControlCS");
+        try
+        {
+          var grid = Assert.Single(s.Doc.ViewUserInterface.OfType<Rhino.UI.UserInterfaceGrid>());
+          Assert.False(grid.Visible);
+          obj.Select(true);
+          Assert.True(grid.Visible);
+          grid.PerformDraw(null);
+          var labels = Enumerable.Range(0, grid.ChildCount).Select(grid.Child).OfType<Rhino.UI.UserInterfaceLabel>().Select(l => l.Text).ToArray();
+          Assert.Contains(obj.ShortDescription(false), labels);
+          Assert.Contains(s.Doc.Layers[obj.Attributes.LayerIndex].Name, labels);
+
+          // The name box renames the object; the check box takes the colour from the layer.
+          Enumerable.Range(0, grid.ChildCount).Select(grid.Child).OfType<Rhino.UI.UserInterfaceTextBox>().Single().PerformTextEntry("  Apex ");
+          Assert.Equal("Apex", s.Doc.Objects.FindId(id).Attributes.Name);
+          grid.PerformDraw(null);
+          var byLayer = Enumerable.Range(0, grid.ChildCount).Select(grid.Child).OfType<Rhino.UI.UserInterfaceCheckBox>().Single();
+          bool wasByLayer = byLayer.CheckState == Rhino.UI.UserInterfaceCheckState.Checked;
+          byLayer.PerformClick(Rhino.UI.MouseButton.Left);
+          Assert.Equal(wasByLayer ? ObjectColorSource.ColorFromObject : ObjectColorSource.ColorFromLayer, s.Doc.Objects.FindId(id).Attributes.ColorSource);
+        }
+        finally { s.Run("TestGridControlCS"); }
+        Assert.Empty(s.Doc.ViewUserInterface);
+      }
+    }
+
+    [Fact]
+    public void RadioButtonsOfOneGroupTurnEachOtherOff()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("TestRadioButtonControl");
+        var grid = Assert.Single(s.Doc.ViewUserInterface.OfType<Rhino.UI.UserInterfaceGrid>());
+        var buttons = Enumerable.Range(0, grid.ChildCount).Select(grid.Child).OfType<Rhino.UI.UserInterfaceRadioButton>().ToArray();
+        Assert.Equal(6, buttons.Length);
+        Assert.True(buttons[0].Checked);
+        buttons[1].PerformClick(Rhino.UI.MouseButton.Left);
+        buttons[4].PerformClick(Rhino.UI.MouseButton.Left);
+        Assert.Equal(new[] { false, true, false, false, true, false }, buttons.Select(b => b.Checked).ToArray());
+        Assert.Contains("Units: Millimeters is off", s.Text);
+        Assert.Contains("Units: Centimeters is on", s.Text);
+        // The two buttons placed on their own form a group of their own.
+        var hands = s.Doc.ViewUserInterface.OfType<Rhino.UI.UserInterfaceRadioButton>().ToArray();
+        hands[0].PerformClick(Rhino.UI.MouseButton.Left);
+        hands[1].PerformClick(Rhino.UI.MouseButton.Left);
+        Assert.False(hands[0].Checked);
+        Assert.True(buttons[1].Checked);
+        s.Run("TestRadioButtonControl");
+        Assert.Empty(s.Doc.ViewUserInterface);
+      }
+    }
+
+    [Fact]
+    public void CurveBooleanUnionMapsEveryInputToItsOutline()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("-TestBillCurveBooleanUnionIndexMap");
+        Assert.Contains("Two overlapping + one disjoint circle:", s.Text);
+        Assert.Contains("TestBillCurveBooleanUnionIndexMap: ALL PASS", s.Text);
+        Assert.DoesNotContain("-> FAIL", s.Text);
+      }
+    }
+
+    [Fact]
+    public void ClashFindsMeshesWithinTheDistance()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var a = s.Doc.Objects.AddMesh(Mesh.CreateFromBox(new BoundingBox(new Point3d(0, 0, 0), new Point3d(1, 1, 1)), 1, 1, 1));
+        var b = s.Doc.Objects.AddMesh(Mesh.CreateFromBox(new BoundingBox(new Point3d(2, 0, 0), new Point3d(3, 1, 1)), 1, 1, 1));
+        var c = s.Doc.Objects.AddMesh(Mesh.CreateFromBox(new BoundingBox(new Point3d(0.5, 0.5, 0.5), new Point3d(1.5, 1.5, 1.5)), 1, 1, 1));
+        s.Run("TestClash " + a + " " + b + " 0.9");
+        Assert.Contains("Found 0 clash events", s.Text);
+        s.Run("TestClash " + a + " " + b + " 1.1");
+        Assert.Contains("Found 1 clash events", s.Text);
+        // Crossing meshes clash at any distance.
+        s.Run("TestClash " + a + " " + c + " 0");
+        Assert.Equal(2, s.Text.Split('\n').Count(l => l.Contains("Found 1 clash events")));
+      }
+    }
+
+    [Fact]
+    public void RebuildToMatchTemplateTakesTheTemplateStructureAndFollowsTheSource()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var template = s.Doc.Objects.AddCurve(Curve.CreateControlPointCurve(Enumerable.Range(0, 6).Select(i => new Point3d(i, 5, 0)), 3));
+        var source = s.Doc.Objects.AddCurve(new Arc(Plane.WorldXY, 4, Math.PI / 2).ToNurbsCurve());
+        s.Run("TestRebuildToMatchTemplate " + template + " " + source);
+        Assert.Matches(@"Max deviation from source = 0\.0\d*\.", s.Text);
+        var rebuilt = (NurbsCurve)s.Doc.Objects.OfType<CurveObject>().Last().CurveGeometry;
+        Assert.Equal(3, rebuilt.Degree);
+        Assert.Equal(6, rebuilt.Points.Count);
+        Assert.Equal(0, rebuilt.PointAtStart.DistanceTo(new Point3d(4, 0, 0)), 9);
+        Assert.Equal(0, rebuilt.PointAtEnd.DistanceTo(new Point3d(0, 4, 0)), 9);
+        Assert.Equal(4, rebuilt.PointAt(rebuilt.Domain.Mid).DistanceTo(Point3d.Origin), 2);
+      }
+    }
+
+    [Fact]
+    public void RenderSettingsSettersReachTheDocumentOnlyThroughTheCopy()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var before = s.Doc.RenderSettings;
+        bool reflection = before.RenderEnvironmentOverride(Rhino.Render.RenderSettings.EnvironmentUsage.Reflection);
+        s.Run("TestDocRsSetters");
+        var rs = s.Doc.RenderSettings;
+        Assert.NotSame(before, rs);
+        Assert.Equal(77.3, rs.GroundPlane.Altitude);
+        Assert.Equal(0.0, before.GroundPlane.Altitude);
+        Assert.Equal(!reflection, rs.RenderEnvironmentOverride(Rhino.Render.RenderSettings.EnvironmentUsage.Reflection));
+        Assert.Equal(Rhino.Render.RenderChannels.Modes.Custom, rs.RenderChannels.Mode);
+        Assert.Equal(new[] { Rhino.Render.RenderWindow.ChannelId(Rhino.Render.RenderWindow.StandardChannels.NormalMapTangent) }, rs.RenderChannels.CustomList);
+        Assert.Equal(Rhino.Render.Sun.Accuracies.Maximum, rs.Sun.Accuracy);
+        Assert.Equal(61.0, rs.Sun.Latitude);
+        Assert.True(rs.Sun.Enabled);
+      }
+    }
+
+    [Fact]
     public void TestCommandsToggleDailyBuildsAndExceptionReports()
     {
       using (var s = new CommandsTests.Session())

@@ -108,5 +108,22 @@ namespace Tests
         Assert.Equal(3, ((Mesh)s.Doc.Objects.FindId(id).Geometry).Faces.Count);
       }
     }
+
+    [Fact]
+    public void NgonBorderAddsAPolylineThroughTheBoundaryOfEachNgon()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // A hexagon meshes as one n-gon of four triangles.
+        var hexagon = new Polyline(Enumerable.Range(0, 6).Select(i => new Point3d(Math.Cos(i * Math.PI / 3), Math.Sin(i * Math.PI / 3), 0)));
+        hexagon.Add(hexagon[0]);
+        var id = s.Doc.Objects.AddMesh(Mesh.CreateFromClosedPolyline(hexagon));
+        s.Run("TestNgonBorder " + id);
+        var border = Assert.IsAssignableFrom<Curve>(s.Doc.Objects.Single(o => o.Id != id).Geometry);
+        Assert.True(border.TryGetPolyline(out Polyline pl));
+        Assert.Equal(6, pl.Count);
+        Assert.All(Enumerable.Range(0, 6), i => Assert.True(pl[i].DistanceTo(hexagon[i]) < 1e-6));
+      }
+    }
   }
 }

@@ -22,7 +22,10 @@ namespace Tests
       Assert.True(s_loaded);
       var component = Grasshopper.Instances.ComponentServer.EmitObject(new Guid(id)) as IGH_Component;
       Assert.NotNull(component);
-      (document ?? new GH_Document()).AddObject(component, false);
+      // The editor enables a document when it shows it; only an enabled document solves.
+      document = document ?? new GH_Document();
+      document.Enabled = true;
+      document.AddObject(component, false);
       return component;
     }
 

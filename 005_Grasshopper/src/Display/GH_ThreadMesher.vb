@@ -20,7 +20,7 @@ Public Class GH_ThreadMesher
         End Get
     End Property
     Public Sub AddBucket(ByVal Bucket As IGH_BucketMesher)
-        If Not (m_Accessible) Then Global_Proc.ASSERT(New Guid("{073405D9-B86E-4010-A11D-21A58FDEBC56}"), "Cannot add Bucket when ThreadMesher has already begun.")
+        If Not (m_Accessible) Then ASSERT_Util.ASSERT(New Guid("{073405D9-B86E-4010-A11D-21A58FDEBC56}"), "Cannot add Bucket when ThreadMesher has already begun.")
 
         m_BucketPile.Add(Bucket)
     End Sub
@@ -46,7 +46,7 @@ Public Class GH_ThreadMesher
     Public Sub Start(ByVal bUseThreads As Boolean)
 
         If Not (Accessible) Then
-            Global_Proc.ASSERT(New Guid("{B91FA557-E4DC-43b6-AC15-657052FAAE74}"), "Meshing cannot start if the mesher engine is not accessible")
+            ASSERT_Util.ASSERT(New Guid("{B91FA557-E4DC-43b6-AC15-657052FAAE74}"), "Meshing cannot start if the mesher engine is not accessible")
             Return
         End If
 

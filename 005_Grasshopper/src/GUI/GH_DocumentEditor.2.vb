@@ -63,6 +63,17 @@ Namespace Grasshopper.GUI
       [Select]()
     End Sub
 
+    ''' <summary>Locks the canvas and the ribbon while a tool window drives the document.</summary>
+    Public Sub DisableUI()
+      Canvas.Enabled = False
+      Ribbon.Enabled = False
+    End Sub
+    ''' <summary>Unlocks the canvas and the ribbon after DisableUI.</summary>
+    Public Sub EnableUI()
+      Canvas.Enabled = True
+      Ribbon.Enabled = True
+    End Sub
+
     ''' <summary>The last message shown in the status bar, Nothing once cleared.</summary>
     Public ReadOnly Property StatusBarEvent As GH_RuntimeMessage
       Get

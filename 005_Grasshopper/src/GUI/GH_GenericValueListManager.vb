@@ -18,7 +18,7 @@ Public Class GH_GenericValueListManager
         ' Setup failures are only recorded during LoadValues, so the form is closed here with
         ' Cancel before the user can edit anything.
         If (m_faulty_setup = True) Then
-            MessageBox.Show("An error occured while populating the Generic Value List Manager." & Global_Proc.lf & "The editor will be closed immediately in order to avoid further problems." & Global_Proc.lf & "Sorry about that, this should not have happened...", "Generic Editor Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            MessageBox.Show("An error occured while populating the Generic Value List Manager." & ASSERT_Util.lf & "The editor will be closed immediately in order to avoid further problems." & ASSERT_Util.lf & "Sorry about that, this should not have happened...", "Generic Editor Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Me.DialogResult = Windows.Forms.DialogResult.Cancel
             Me.Close()
             Exit Sub

@@ -148,6 +148,20 @@ Namespace Grasshopper.GUI
       LimitInteger(b)
     End Sub
 
+    ''' <summary>
+    ''' Shifts all three colour channels by the same amount, then clamps. Alpha is unchanged.
+    ''' </summary>
+    Public Overloads Shared Function Colour_Offset(ByVal col As Color, ByVal shift As Integer) As Color
+      Return Colour_Offset(col, shift, shift, shift)
+    End Function
+    Public Overloads Shared Function Colour_Offset(ByVal col As Color, ByVal red_shift As Integer, ByVal green_shift As Integer, ByVal blue_shift As Integer) As Color
+      Dim ir As Integer = System.Convert.ToInt32(col.R) + red_shift
+      Dim ig As Integer = System.Convert.ToInt32(col.G) + green_shift
+      Dim ib As Integer = System.Convert.ToInt32(col.B) + blue_shift
+      LimitIntegers(ir, ig, ib)
+      Return Color.FromArgb(col.A, ir, ig, ib)
+    End Function
+
     Public Shared Function ColourARGB(r As Integer, g As Integer, b As Integer) As Drawing.Color
       LimitIntegers(r, g, b)
       Return Color.FromArgb(r, g, b)

@@ -249,7 +249,7 @@ Partial Class GH_MeshingParametersFrontEnd
     '
     'GH_HorizontalSeparator2
     '
-    Me.GH_HorizontalSeparator2.DisplayMode = Grasshopper.GUI.Base.GH_SeparatorDisplay.EtchedFading
+    Me.GH_HorizontalSeparator2.DisplayMode = Grasshopper.GUI.GH_SeparatorDisplay.EtchedFading
     Me.GH_HorizontalSeparator2.Dock = System.Windows.Forms.DockStyle.Fill
     Me.GH_HorizontalSeparator2.Location = New System.Drawing.Point(0, 66)
     Me.GH_HorizontalSeparator2.Margin = New System.Windows.Forms.Padding(0)
@@ -474,7 +474,7 @@ Partial Class GH_MeshingParametersFrontEnd
     '
     'GH_HorizontalSeparator1
     '
-    Me.GH_HorizontalSeparator1.DisplayMode = Grasshopper.GUI.Base.GH_SeparatorDisplay.EtchedFading
+    Me.GH_HorizontalSeparator1.DisplayMode = Grasshopper.GUI.GH_SeparatorDisplay.EtchedFading
     Me.GH_HorizontalSeparator1.Dock = System.Windows.Forms.DockStyle.Fill
     Me.GH_HorizontalSeparator1.Location = New System.Drawing.Point(0, 66)
     Me.GH_HorizontalSeparator1.Margin = New System.Windows.Forms.Padding(0)

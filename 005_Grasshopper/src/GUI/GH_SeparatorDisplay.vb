@@ -5,5 +5,7 @@ Namespace Grasshopper.GUI
     Etched = 0
     ''' <summary>The etched pair, fading out towards both ends.</summary>
     EtchedFading = 1
+    ''' <summary>A plain separator, drawn as the etched pair.</summary>
+    Separator = 2
   End Enum
 End Namespace

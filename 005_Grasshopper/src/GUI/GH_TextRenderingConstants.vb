@@ -15,6 +15,10 @@ Namespace Grasshopper.GUI
     Private m_crisp As Text.TextRenderingHint = Text.TextRenderingHint.SystemDefault
     Private m_smooth As TextRenderingHint = TextRenderingHint.SystemDefault
 
+    ''' <summary>Fixed hints, whatever the settings say.</summary>
+    Public ReadOnly GH_AntiAlias As TextRenderingHint = TextRenderingHint.AntiAlias
+    Public ReadOnly GH_ClearType As TextRenderingHint = TextRenderingHint.ClearTypeGridFit
+
     ''' <summary>
     ''' The setting is read on first access and then cached, so later changes to it are not picked
     ''' up.

@@ -19,6 +19,7 @@ Namespace Grasshopper.GUI
     Private m_clickthrough As Boolean = True
 
     Public Sub New()
+      MyBase.New()
       Renderer = GH_ThemeRenderer.Instance
     End Sub
     Public Sub New(ParamArray items() As System.Windows.Forms.ToolStripItem)

@@ -218,6 +218,11 @@ Public NotInheritable Class GH_FontServer
         Return Adjusted(m_FamilyConsole, 8.0F, FontStyle.Regular)
       End Get
     End Property
+    Public Shared ReadOnly Property ConsoleSmall As Font
+      Get
+        Return m_MonospacedSmall
+      End Get
+    End Property
 #End Region
 
 #Region "Font construction"

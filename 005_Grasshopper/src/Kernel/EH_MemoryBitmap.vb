@@ -351,6 +351,21 @@ Namespace Grasshopper.Kernel
       WritePixels(bytes)
     End Sub
 
+    ''' <summary>Multiplies the given channels of every pixel by a factor (results clipped to 0..255).</summary>
+    Public Sub Filter_Multiply(ByVal channels As GH_BitmapChannel, ByVal factor As Double)
+      Dim offsets = ChannelOffsets(channels)
+      Dim bytes = ReadPixels()
+      For y As Integer = 0 To m_H - 1
+        For x As Integer = 0 To m_W - 1
+          Dim i As Integer = m_data.Stride * y + 4 * x
+          For Each offset As Integer In offsets
+            bytes(i + offset) = CByte(Math.Max(0.0, Math.Min(255.0, Math.Round(bytes(i + offset) * factor))))
+          Next
+        Next
+      Next
+      WritePixels(bytes)
+    End Sub
+
     ''' <summary>Copies one channel into another for every pixel.</summary>
     Public Sub CopyChannel(ByVal source As GH_BitmapChannel, ByVal target As GH_BitmapChannel)
       Dim s As Integer = ChannelOffsets(source)(0)

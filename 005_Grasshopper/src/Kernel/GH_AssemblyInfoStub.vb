@@ -36,11 +36,11 @@ Namespace Grasshopper.Kernel
       ' Only .rhp files are looked up as Rhino plug-ins. Other assemblies rely entirely on their
       ' attributes and the base class.
       If String.Equals(Path.GetExtension(m_location), ".RHP", StringComparison.OrdinalIgnoreCase) Then
-        Dim pid As Guid = PlugIn.IdFromPath(m_location)
+        Dim pid As Guid = Global.Rhino.PlugIns.PlugIn.IdFromPath(m_location)
         ' An empty id leaves m_id as Nothing, so Id falls back to the base value.
         If pid <> Guid.Empty Then
           Me.m_id = pid
-          Dim info = PlugIn.GetPlugInInfo(pid)
+          Dim info = Global.Rhino.PlugIns.PlugIn.GetPlugInInfo(pid)
           If info IsNot Nothing Then
             Me.m_icon = info.Icon(New Size(24, 24))
             Me.m_version = info.Version

@@ -64,7 +64,7 @@ Namespace Grasshopper.Kernel
 
         Public Overrides Sub CreateAttributes()
             ' The assert only reports existing attributes; they are still replaced.
-            If Attributes IsNot Nothing Then
+            If m_attributes IsNot Nothing Then
                 ASSERT(New Guid("{EA6CD117-C685-4eee-BE27-8C3088B91C3D}"), "Attributes already exist")
             End If
             m_Attributes = New GH_ComponentAttributes(Me)
@@ -721,6 +721,53 @@ Namespace Grasshopper.Kernel
 
 #End Region
 
+#Region "Value table"
+        Private m_valueTable As GH_SettingsServer
+        ''' <summary>
+        ''' Named option values of this component, saved with it in the "ValueTable" chunk.
+        ''' </summary>
+        Private ReadOnly Property ValueTable As GH_SettingsServer
+            Get
+                If m_valueTable Is Nothing Then m_valueTable = New GH_SettingsServer(InstanceGuid.ToString(), False)
+                Return m_valueTable
+            End Get
+        End Property
+        Protected Function GetValue(ByVal name As String, ByVal [default] As Boolean) As Boolean
+            Return ValueTable.GetValue(name, [default])
+        End Function
+        Protected Function GetValue(ByVal name As String, ByVal [default] As Integer) As Integer
+            Return ValueTable.GetValue(name, [default])
+        End Function
+        Protected Function GetValue(ByVal name As String, ByVal [default] As Double) As Double
+            Return ValueTable.GetValue(name, [default])
+        End Function
+        Protected Function GetValue(ByVal name As String, ByVal [default] As String) As String
+            Return ValueTable.GetValue(name, [default])
+        End Function
+        Protected Sub SetValue(ByVal name As String, ByVal value As Boolean)
+            ValueTable.SetValue(name, value)
+            ValuesChanged()
+        End Sub
+        Protected Sub SetValue(ByVal name As String, ByVal value As Integer)
+            ValueTable.SetValue(name, value)
+            ValuesChanged()
+        End Sub
+        Protected Sub SetValue(ByVal name As String, ByVal value As Double)
+            ValueTable.SetValue(name, value)
+            ValuesChanged()
+        End Sub
+        Protected Sub SetValue(ByVal name As String, ByVal value As String)
+            ValueTable.SetValue(name, value)
+            ValuesChanged()
+        End Sub
+        ''' <summary>
+        ''' Runs after SetValue and after the values were read from a file, so a component can
+        ''' follow its options (message, parameter access...).
+        ''' </summary>
+        Protected Overridable Sub ValuesChanged()
+        End Sub
+#End Region
+
 #Region "Read/Write"
         Public Overrides Function Write(ByVal writer As GH_IO.Serialization.GH_IWriter) As Boolean
             Dim iSuccess As Boolean = MyBase.Write(writer)
@@ -739,6 +786,8 @@ Namespace Grasshopper.Kernel
                     writer.AddMessage("Component data comparison is an unknown format. Component will not serialize correctly", GH_IO.Serialization.GH_Message_Type.warning)
                     writer.SetString("DataComparison", "longest_list")
             End Select
+
+            If m_valueTable IsNot Nothing AndAlso m_valueTable.Count > 0 Then m_valueTable.Write(writer.CreateChunk("ValueTable"))
 
             'call our param server to write input/output params.
             iSuccess = iSuccess And Params.Write(writer)
@@ -771,6 +820,12 @@ Namespace Grasshopper.Kernel
 
             'call our param server to read input/output params.
             iSuccess = iSuccess And Params.Read(reader)
+
+            Dim valueChunk As GH_IO.Serialization.GH_IReader = reader.FindChunk("ValueTable")
+            If valueChunk IsNot Nothing Then
+                ValueTable.Read(valueChunk)
+                ValuesChanged()
+            End If
 
             'Return the result of our work to the user!
             Return iSuccess
@@ -1309,6 +1364,16 @@ Namespace Grasshopper.Kernel
                 RegisterParam(iParam, name, nickname, description, access)
                 Return ParamCount - 1
             End Function
+            Public Function AddMeshFaceParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_MeshFace()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
+            Public Function AddInterval2DParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Interval2D()
+                RegisterParam(iParam, name, nickname, description, access)
+                Return ParamCount - 1
+            End Function
         End Class
         ''' <summary>
         ''' Output params get no access mode or default data here; access stays at each param type's
@@ -1614,6 +1679,12 @@ Namespace Grasshopper.Kernel
             End Function
             Public Function AddGroupParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
                 Dim iParam As New Param_Group()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
+            Public Function AddMeshFaceParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_MeshFace()
                 RegisterParam(iParam, name, nickname, description)
                 iParam.Access = access
                 Return ParamCount - 1

@@ -506,7 +506,7 @@ Public NotInheritable Class GH_ComponentServer
   Private Sub CreatePlugInWatcher()
     ' Only load all the PlugInInfo record once, then compare with
     ' subsequently installed packages.
-    InstalledRhinoPlugIns.UnionWith(PlugIn.GetInstalledPlugIns.Keys)
+    InstalledRhinoPlugIns.UnionWith(Global.Rhino.PlugIns.PlugIn.GetInstalledPlugIns.Keys)
     AddHandler RhinoApp.Idle, AddressOf LoadInstalledPlugIns
   End Sub
 
@@ -517,17 +517,17 @@ Public NotInheritable Class GH_ComponentServer
   ''' </summary>
   Private Sub LoadInstalledPlugIns(sender As Object, e As EventArgs)
 
-    If PlugIn.InstalledPlugInCount = InstalledRhinoPlugIns.Count Then Return
+    If Global.Rhino.PlugIns.PlugIn.InstalledPlugInCount = InstalledRhinoPlugIns.Count Then Return
 
     Dim contentChanged As Boolean = False
 
-    For Each kvp As KeyValuePair(Of Guid, String) In PlugIn.GetInstalledPlugIns
+    For Each kvp As KeyValuePair(Of Guid, String) In Global.Rhino.PlugIns.PlugIn.GetInstalledPlugIns
       If Not InstalledRhinoPlugIns.Add(kvp.Key) Then Continue For
 
-      Dim path As String = PlugIn.PathFromId(kvp.Key)
+      Dim path As String = Global.Rhino.PlugIns.PlugIn.PathFromId(kvp.Key)
       If String.IsNullOrEmpty(path) Then Continue For
 
-      Dim info As PlugInInfo = PlugIn.GetPlugInInfo(kvp.Key)
+      Dim info As PlugInInfo = Global.Rhino.PlugIns.PlugIn.GetPlugInInfo(kvp.Key)
       If info Is Nothing Then Continue For
       If Not info.IsDotNet Then Continue For
 
@@ -670,8 +670,8 @@ Public NotInheritable Class GH_ComponentServer
     Dim PathVRayForGrasshopper As String = Nothing
     ' Plug-ins take part only when IsLoadProtected returns True with a True out value, they are
     ' .NET, and their persistent settings record a Grasshopper reference.
-    For Each kvp As KeyValuePair(Of Guid, String) In PlugIn.GetInstalledPlugIns()
-      Dim npi As PlugInInfo = PlugIn.GetPlugInInfo(kvp.Key)
+    For Each kvp As KeyValuePair(Of Guid, String) In Global.Rhino.PlugIns.PlugIn.GetInstalledPlugIns()
+      Dim npi As PlugInInfo = Global.Rhino.PlugIns.PlugIn.GetPlugInInfo(kvp.Key)
       If npi Is Nothing Then Continue For
 
       Dim load_lp As Boolean = True
@@ -811,7 +811,7 @@ Public NotInheritable Class GH_ComponentServer
     Next
 
     ' Files for which this non-public method returns a different, non-null path are skipped.
-    Dim lMakeFile = GetType(PlugIn).GetMethod("GetMultiTargetPath", BindingFlags.NonPublic Or BindingFlags.Static)
+    Dim lMakeFile = GetType(Global.Rhino.PlugIns.PlugIn).GetMethod("GetMultiTargetPath", BindingFlags.NonPublic Or BindingFlags.Static)
     Dim lExternalFiles As New List(Of GH_ExternalFile)
     For Each file As String In lFiles
       Dim mf As String = CType(lMakeFile.Invoke(Nothing, New Object() {file}), String)
@@ -1267,8 +1267,8 @@ Public NotInheritable Class GH_ComponentServer
 
         ' The path must round-trip through the plug-in ID. If Rhino maps this ID to a different
         ' file, this copy is not loaded.
-        Dim pi_id As Guid = PlugIn.IdFromPath(file.FilePath)
-        If Not GH_FilePathUtils.PathComparer.Equals(PlugIn.PathFromId(pi_id), file.FilePath) Then Return False
+        Dim pi_id As Guid = Global.Rhino.PlugIns.PlugIn.IdFromPath(file.FilePath)
+        If Not GH_FilePathUtils.PathComparer.Equals(Global.Rhino.PlugIns.PlugIn.PathFromId(pi_id), file.FilePath) Then Return False
         InstalledRhinoPlugIns.Add(pi_id)
 
         ' Load the plugin from the Rhino assembly database.
@@ -1286,13 +1286,13 @@ Public NotInheritable Class GH_ComponentServer
 
         ' The Rhino plug-in is loaded only after the probe succeeded, and before its components
         ' are registered.
-        If Not PlugIn.LoadPlugIn(pi_id) Then Return False
+        If Not Global.Rhino.PlugIns.PlugIn.LoadPlugIn(pi_id) Then Return False
       Else
 
         ' An incompatibility found here is only recorded as a loading error; loading continues.
         If CentralSettings.CheckPluginCompatibility Then
           Dim detail As String = Nothing
-          If Not PlugIn.CheckGrasshopperAssemblyCompatibility(file.FilePath, GetType(Grasshopper.Utility).Assembly.Location, detail) Then
+          If Not Global.Rhino.PlugIns.PlugIn.CheckGrasshopperAssemblyCompatibility(file.FilePath, GetType(Grasshopper.Utility).Assembly.Location, detail) Then
             Dim ex As New GH_LoadingException($"Library: {System.IO.Path.GetFileName(file.FilePath)}", detail, "Incompatible")
             _errors.Add(ex)
           End If

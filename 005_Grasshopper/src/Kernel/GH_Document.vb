@@ -956,6 +956,52 @@ Namespace Grasshopper.Kernel
       End Get
     End Property
     ''' <summary>
+    ''' Gets the meshing parameters a custom preview quality starts from.
+    ''' </summary>
+    Public Shared ReadOnly Property DefaultMeshingParameters As Rhino.Geometry.MeshingParameters
+      Get
+        Return Rhino.Geometry.MeshingParameters.FastRenderMesh
+      End Get
+    End Property
+    ''' <summary>
+    ''' Shows (True) or hides (False) the previews of the selected objects.
+    ''' </summary>
+    Public Sub SetPreviewFlags(ByVal visible As Boolean)
+      For Each obj As IGH_PreviewObject In SelectedObjects().OfType(Of IGH_PreviewObject)()
+        obj.Hidden = Not visible
+      Next
+      DestroyPreviewCaches()
+    End Sub
+    ''' <summary>
+    ''' Flips the preview of each selected object.
+    ''' </summary>
+    Public Sub TogglePreviewFlags()
+      For Each obj As IGH_PreviewObject In SelectedObjects().OfType(Of IGH_PreviewObject)()
+        obj.Hidden = Not obj.Hidden
+      Next
+      DestroyPreviewCaches()
+    End Sub
+    ''' <summary>
+    ''' Enables (True) or disables (False) the selected active objects.
+    ''' </summary>
+    Public Sub SetEnabledFlags(ByVal enabled As Boolean)
+      For Each obj As IGH_ActiveObject In SelectedObjects().OfType(Of IGH_ActiveObject)()
+        If obj.Locked = enabled Then
+          obj.Locked = Not enabled
+          obj.ExpireSolution(False)
+        End If
+      Next
+    End Sub
+    ''' <summary>
+    ''' Flips the enabled state of each selected active object.
+    ''' </summary>
+    Public Sub ToggleEnabledFlags()
+      For Each obj As IGH_ActiveObject In SelectedObjects().OfType(Of IGH_ActiveObject)()
+        obj.Locked = Not obj.Locked
+        obj.ExpireSolution(False)
+      Next
+    End Sub
+    ''' <summary>
     ''' Gets or sets the region of the canvas outside which previews are not drawn.
     ''' </summary>
     Public Property PreviewBoundary As GH_PreviewBoundary

@@ -222,8 +222,9 @@ Namespace Grasshopper.Kernel
                 ' out again on each call until attributes and an owner make it resolvable.
                 If Not m_kind = GH_ParamKind.unknown Then Return m_kind
                 If Me.Attributes Is Nothing Then Return GH_ParamKind.unknown
-                ' Floating attributes need no owner lookup.
-                If TypeOf Me.Attributes Is GH_FloatingParamAttributes Then m_kind = GH_ParamKind.floating : Return m_kind
+                ' Floating attributes, and the own top-level attributes of special params (panels,
+                ' recorders...), need no owner lookup.
+                If TypeOf Me.Attributes Is GH_FloatingParamAttributes OrElse (Not TypeOf Me.Attributes Is GH_LinkedParamAttributes AndAlso Me.Attributes.IsTopLevel) Then m_kind = GH_ParamKind.floating : Return m_kind
                 If TypeOf Me.Attributes Is GH_LinkedParamAttributes Then
                     If Me.Attributes.IsTopLevel Then ASSERT_Util.ASSERT(New Guid("{77D9DD8A-B1E4-413f-94E2-E5E4BF30F485}"), "Attributes are both linked and top-level at the same time.") : Return GH_ParamKind.unknown
                     Dim toplevelObject As IGH_Attributes = Me.Attributes.GetTopLevel

@@ -224,7 +224,7 @@ Namespace Grasshopper.Kernel
           _ViewportName = String.Empty
           ' An empty id identifies no view or detail, so the name stays empty.
           If Viewport.Id <> Guid.Empty Then
-            Dim view As Display.RhinoView = Document.Views.Find(Viewport.Id)
+            Dim view As Rhino.Display.RhinoView = Document.Views.Find(Viewport.Id)
             If view IsNot Nothing Then
               _ViewportName = view.MainViewport.Name
             Else

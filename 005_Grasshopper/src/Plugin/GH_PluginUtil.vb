@@ -132,7 +132,7 @@ Public NotInheritable Class GH_PluginUtil
     ' Handle pending Grasshopper stuff.
     ' ===========================================================================================
 
-    Kernel.Special.GH_Timer.DestroyBlockIcon()
+    Kernel.Special.GH_Timer.DestroyNotifyIcon()
 
     ' ===========================================================================================
     ' Check for documents that would still benefit from being saved.

@@ -583,6 +583,10 @@ Namespace Grasshopper.Rhinoceros
 
     Public Property Notes As String
     Public Property Tags As ModelTags
+    ''' <summary>
+    ''' Preview image drawn for this content, kept until a preview of another size is asked for.
+    ''' </summary>
+    Friend Property PreviewBitmap As Bitmap
 
     Public Overrides Function ToString() As String
       Return CStr(Path)

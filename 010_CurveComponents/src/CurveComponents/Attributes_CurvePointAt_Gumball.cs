@@ -14,6 +14,7 @@ namespace CurveComponents
     using System.Linq;
     using System.Windows.Forms;
     using Control = System.Windows.Forms.Control;
+    using Point = System.Drawing.Point;
 
     /// <summary>
     /// Shows one display-only gumball per evaluated curve while the component is selected, and
@@ -178,6 +179,8 @@ namespace CurveComponents
                 Enabled = true
             };
         }
+
+        public int GumballCount => m_gumballs.Count;
 
         public void ShowGumballs(bool show)
         {

@@ -110,7 +110,7 @@ namespace CurveComponents
 
                 for ( int i = 0; i < s.VolatileData.PathCount; i++ )
                 {
-                    GH_Path path = s.VolatileData.get_Path(i);
+                    GH_Path path = s.VolatileData.Paths[i];
 
                     System.Collections.IList list = s.VolatileData.get_Branch(i);
                     // Empty branches keep their path, so the output tree matches the input

@@ -29,12 +29,12 @@ namespace SurfaceComponents.AnalysisComponents
         {
             get { return My.Resources.Resources.SrfBoundaries_24x24; }
         }
-        protected override void RegisterInputParams(Grasshopper.Kernel.GH_InputParamManager pManager)
+        protected override void RegisterInputParams(Grasshopper.Kernel.GH_Component.GH_InputParamManager pManager)
         {
             pManager.AddBrepParameter("Surface", "S", "Surface for boundary extraction", Grasshopper.Kernel.GH_ParamAccess.item);
         }
 
-        protected override void RegisterOutputParams(Grasshopper.Kernel.GH_OutputParamManager pManager)
+        protected override void RegisterOutputParams(Grasshopper.Kernel.GH_Component.GH_OutputParamManager pManager)
         {
             pManager.AddCurveParameter("Boundaries", "Bn", "Boundary curves.", Grasshopper.Kernel.GH_ParamAccess.list);
         }

@@ -27,7 +27,7 @@ Namespace SurfaceComponents.MeshComponents
 
         Protected Overrides Sub RegisterOutputParams(ByVal pManager As GH_Kernel.GH_Component.GH_OutputParamManager)
             pManager.AddPointParameter("Vertices", "V", "Mesh vertices", GH_Kernel.GH_ParamAccess.list)
-            pManager.Register_MeshFaceParam("Faces", "F", "Mesh faces", GH_Kernel.GH_ParamAccess.list)
+            pManager.AddMeshFaceParameter("Faces", "F", "Mesh faces", GH_Kernel.GH_ParamAccess.list)
             pManager.AddColourParameter("Colours", "C", "Mesh vertex colours", GH_Kernel.GH_ParamAccess.list)
             pManager.AddVectorParameter("Normals", "N", "Mesh normals", GH_Kernel.GH_ParamAccess.list)
         End Sub

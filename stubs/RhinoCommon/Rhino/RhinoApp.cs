@@ -38,6 +38,11 @@ namespace Rhino
         if (string.Equals(p.Name, plugin, StringComparison.OrdinalIgnoreCase)) return p.GetPlugInObject();
       return null;
     }
+    /// <summary>The object the loaded plug-in with the id offers to others; null when there is no such plug-in.</summary>
+    public static object GetPlugInObject(Guid pluginId)
+    {
+      return PlugIns.PlugIn.Find(pluginId)?.GetPlugInObject();
+    }
     public static void SetFocusToMainWindow() { }
     public static void RefreshScreen() { }
     static readonly int s_main_thread = System.Threading.Thread.CurrentThread.ManagedThreadId;

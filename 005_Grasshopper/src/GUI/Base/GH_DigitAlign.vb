@@ -4,5 +4,7 @@ Namespace Grasshopper.GUI.Base
     Left = 0
     Right = 1
     Justify = 2
+    ''' <summary>Digits on the far side, as Right.</summary>
+    Far = 3
   End Enum
 End Namespace

@@ -234,6 +234,8 @@ Namespace Grasshopper.GUI.Base
         m_drawShadows = value
       End Set
     End Property
+    ''' <summary>When set, the background takes the colour of this gradient at the current value.</summary>
+    Public Property BackgroundGradient As Global.Grasshopper.GUI.Gradient.GH_Gradient
 #End Region
 
     Private Sub ResizeNumber(ByVal count As Integer, ByVal radix As Integer)
@@ -305,7 +307,9 @@ Namespace Grasshopper.GUI.Base
       If box.Width <= 0 OrElse box.Height <= 0 Then Return
 
       If m_drawBackground Then
-        Using brush As New LinearGradientBrush(box, m_topColour, m_bottomColour, LinearGradientMode.Vertical)
+        Dim top As Color = If(BackgroundGradient Is Nothing, m_topColour, BackgroundGradient.ColourAt(Convert.ToDouble(Value)))
+        Dim bottom As Color = If(BackgroundGradient Is Nothing, m_bottomColour, top)
+        Using brush As New LinearGradientBrush(box, top, bottom, LinearGradientMode.Vertical)
           brush.WrapMode = WrapMode.TileFlipXY
           G.FillRectangle(brush, box)
         End Using

@@ -541,6 +541,7 @@ Namespace Grasshopper.Kernel
     developer = 9
     reseller = 10
     other = 11
+    wip = 12
   End Enum 'GH_LibraryLicense
 
   Public Enum GH_LineParserAction

@@ -35,7 +35,7 @@ Partial Class GH_NumberFormattingSettingsFrontEnd
         Me.CheckPi = New System.Windows.Forms.CheckBox()
         Me.SliderDecimals = New Grasshopper.GUI.Base.GH_Slider()
         Me.CheckInteger = New System.Windows.Forms.CheckBox()
-        Me.FormatIcon = New Grasshopper.GUI.Base.GH_Label()
+        Me.FormatIcon = New Grasshopper.GUI.GH_Label()
         Me.labelDecimals = New System.Windows.Forms.Label()
         Me.Separator1 = New Grasshopper.GUI.GH_HorizontalSeparator()
         Me.LabelWarning = New System.Windows.Forms.Label()
@@ -181,7 +181,7 @@ Partial Class GH_NumberFormattingSettingsFrontEnd
         'Separator2
         '
         Me.TableLayoutPanel1.SetColumnSpan(Me.Separator2, 2)
-        Me.Separator2.DisplayMode = Grasshopper.GUI.Base.GH_SeparatorDisplay.EtchedFading
+        Me.Separator2.DisplayMode = Grasshopper.GUI.GH_SeparatorDisplay.EtchedFading
         Me.Separator2.Dock = System.Windows.Forms.DockStyle.Fill
         Me.Separator2.Location = New System.Drawing.Point(24, 112)
         Me.Separator2.Margin = New System.Windows.Forms.Padding(0)
@@ -325,7 +325,7 @@ Partial Class GH_NumberFormattingSettingsFrontEnd
         'Separator1
         '
         Me.TableLayoutPanel1.SetColumnSpan(Me.Separator1, 2)
-        Me.Separator1.DisplayMode = Grasshopper.GUI.Base.GH_SeparatorDisplay.EtchedFading
+        Me.Separator1.DisplayMode = Grasshopper.GUI.GH_SeparatorDisplay.EtchedFading
         Me.Separator1.Dock = System.Windows.Forms.DockStyle.Fill
         Me.Separator1.Location = New System.Drawing.Point(24, 48)
         Me.Separator1.Margin = New System.Windows.Forms.Padding(0)
@@ -367,7 +367,7 @@ Partial Class GH_NumberFormattingSettingsFrontEnd
     Friend WithEvents TableLayoutPanel1 As TableLayoutPanel
     Friend WithEvents SliderDecimals As Base.GH_Slider
     Friend WithEvents CheckInteger As CheckBox
-    Friend WithEvents FormatIcon As Base.GH_Label
+    Friend WithEvents FormatIcon As GH_Label
     Friend WithEvents ToolTip As ToolTip
     Friend WithEvents CheckPi As CheckBox
     Friend WithEvents labelDecimals As Label
@@ -380,7 +380,7 @@ Partial Class GH_NumberFormattingSettingsFrontEnd
     Friend WithEvents Label1 As Label
     Friend WithEvents SliderENotationLower As Base.GH_Slider
     Friend WithEvents SliderENotationUpper As Base.GH_Slider
-    Friend WithEvents GH_Label1 As Base.GH_Label
-    Friend WithEvents GH_Label2 As Base.GH_Label
+    Friend WithEvents GH_Label1 As GH_Label
+    Friend WithEvents GH_Label2 As GH_Label
 End Class
 End Namespace

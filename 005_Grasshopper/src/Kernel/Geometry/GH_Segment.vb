@@ -100,7 +100,7 @@ Namespace Grasshopper.Kernel.Geometry
             If Not IsCurveParallel(segments(i), m_spline) Then segments.RemoveAt(i)
           Next
 
-          Return Rhino.Geometry.Curve.JoinCurves(segments, Utility.DocumentTolerance())(0)
+          Return Rhino.Geometry.Curve.JoinCurves(segments, Grasshopper.Utility.DocumentTolerance())(0)
       End Select
 
       Return Nothing
@@ -461,7 +461,7 @@ Namespace Grasshopper.Kernel.Geometry
         Dim seg As Rhino.Geometry.Curve = crv.Trim(domain1, crv.Domain.Max)
         If seg.IsValid Then
           If closed Then
-            Dim joins As Rhino.Geometry.Curve() = Rhino.Geometry.Curve.JoinCurves(New Rhino.Geometry.Curve() {rc(0), seg}, Utility.DocumentTolerance())
+            Dim joins As Rhino.Geometry.Curve() = Rhino.Geometry.Curve.JoinCurves(New Rhino.Geometry.Curve() {rc(0), seg}, Grasshopper.Utility.DocumentTolerance())
             If joins IsNot Nothing AndAlso joins.Length = 1 Then
               ' Simplify with 1e-6 distance and 0.001 angle tolerance, keeping the raw join when
               ' Simplify returns Nothing. If the join does not give exactly one curve, the tail

@@ -422,13 +422,13 @@ Namespace Grasshopper.Kernel.Special
         End Sub
 
 
-        Public ReadOnly Property IsPreviewCapable As Boolean
+        Public ReadOnly Property IsPreviewCapable As Boolean Implements IGH_PreviewObject.IsPreviewCapable
             Get
                 Return True
             End Get
         End Property
 
-        Public ReadOnly Property ClippingBox As Rhino.Geometry.BoundingBox
+        Public ReadOnly Property ClippingBox As Rhino.Geometry.BoundingBox Implements IGH_PreviewObject.ClippingBox
             Get
                 Return Preview_ComputeClippingBox()
             End Get
@@ -443,7 +443,7 @@ Namespace Grasshopper.Kernel.Special
         End Sub
 
         Private m_hidden As Boolean = False
-        Public Property Hidden As Boolean
+        Public Property Hidden As Boolean Implements IGH_PreviewObject.Hidden
             Get
                 Return Me.m_hidden
             End Get

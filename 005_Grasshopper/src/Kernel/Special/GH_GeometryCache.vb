@@ -131,7 +131,7 @@ Public Class GH_GeometryCache
 
 #Region "Graphics"
     Private _Hidden As Boolean
-    Public Property Hidden As Boolean
+    Public Property Hidden As Boolean Implements IGH_PreviewObject.Hidden
         Get
             Return Me._Hidden
         End Get
@@ -139,12 +139,12 @@ Public Class GH_GeometryCache
             Me._Hidden = value
         End Set
     End Property
-    Public ReadOnly Property IsPreviewCapable As Boolean
+    Public ReadOnly Property IsPreviewCapable As Boolean Implements IGH_PreviewObject.IsPreviewCapable
         Get
             Return True
         End Get
     End Property
-    Public ReadOnly Property ClippingBox As BoundingBox
+    Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewObject.ClippingBox
         Get
             Return Me.Preview_ComputeClippingBox()
         End Get

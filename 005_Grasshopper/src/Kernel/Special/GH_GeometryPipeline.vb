@@ -822,7 +822,7 @@ Namespace Grasshopper.Kernel.Special
       Me.m_expired = True
       Me.ExpireSolution(True)
     End Sub
-    Public ReadOnly Property ClippingBox() As Rhino.Geometry.BoundingBox
+    Public ReadOnly Property ClippingBox() As Rhino.Geometry.BoundingBox Implements IGH_PreviewObject.ClippingBox
       Get
         Return m_clip
       End Get
@@ -833,7 +833,7 @@ Namespace Grasshopper.Kernel.Special
     Public Sub DrawViewportWires(ByVal args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportWires
       Preview_DrawWires(args)
     End Sub
-    Public Property Hidden() As Boolean
+    Public Property Hidden() As Boolean Implements IGH_PreviewObject.Hidden
       Get
         Return m_hidden
       End Get
@@ -841,7 +841,7 @@ Namespace Grasshopper.Kernel.Special
         m_hidden = Value
       End Set
     End Property
-    Public ReadOnly Property IsPreviewCapable() As Boolean
+    Public ReadOnly Property IsPreviewCapable() As Boolean Implements IGH_PreviewObject.IsPreviewCapable
       Get
         Return True
       End Get

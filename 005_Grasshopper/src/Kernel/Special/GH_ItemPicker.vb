@@ -658,7 +658,7 @@ Namespace Grasshopper.Kernel.Special
 
 
 #Region "IGH_PreviewObject implementation"
-    Public Property Hidden As Boolean
+    Public Property Hidden As Boolean Implements IGH_PreviewObject.Hidden
       Get
         Return m_hidden
       End Get
@@ -666,12 +666,12 @@ Namespace Grasshopper.Kernel.Special
         m_hidden = value
       End Set
     End Property
-    Public ReadOnly Property IsPreviewCapable As Boolean
+    Public ReadOnly Property IsPreviewCapable As Boolean Implements IGH_PreviewObject.IsPreviewCapable
       Get
         Return True
       End Get
     End Property
-    Public ReadOnly Property ClippingBox() As BoundingBox
+    Public ReadOnly Property ClippingBox() As BoundingBox Implements IGH_PreviewObject.ClippingBox
       Get
         Return Preview_ComputeClippingBox()
       End Get
@@ -685,7 +685,7 @@ Namespace Grasshopper.Kernel.Special
 #End Region
 
 #Region "IGH_BakeAwareObject Implementation"
-    Public ReadOnly Property IsBakeCapable As Boolean
+    Public ReadOnly Property IsBakeCapable As Boolean Implements IGH_BakeAwareObject.IsBakeCapable
       Get
         ' Baking is offered only when an item was picked. Every early return in collection leaves
         ' m_data empty.

@@ -101,6 +101,37 @@ Namespace Grasshopper.Kernel.Special
     End Function
 
     ''' <summary>
+    ''' Gets the number of steps in the slider domain at its accuracy: the range times 10 to the
+    ''' decimal places for floating point sliders, the range for integers, half of it for even or
+    ''' odd numbers. For example, 0 to 10 with 2 decimals gives 1000.
+    ''' </summary>
+    Public ReadOnly Property TickCount As Integer
+      Get
+        Dim range As Decimal = m_slider.Maximum - m_slider.Minimum
+        Select Case m_slider.Type
+          Case GH_SliderAccuracy.Float : range *= CDec(Math.Pow(10.0, m_slider.DecimalPlaces))
+          Case GH_SliderAccuracy.Even, GH_SliderAccuracy.Odd : range /= 2D
+        End Select
+        Return CInt(Math.Min(Decimal.Floor(range), Integer.MaxValue))
+      End Get
+    End Property
+    ''' <summary>
+    ''' Gets or sets the slider value as a step from the minimum, 0 to TickCount.
+    ''' </summary>
+    Public Property TickValue As Integer
+      Get
+        Dim count As Integer = TickCount
+        If count <= 0 Then Return 0
+        Return CInt(Decimal.Round((m_slider.Value - m_slider.Minimum) / (m_slider.Maximum - m_slider.Minimum) * count))
+      End Get
+      Set(value As Integer)
+        Dim count As Integer = TickCount
+        If count <= 0 Then Return
+        m_slider.Value = m_slider.Minimum + (m_slider.Maximum - m_slider.Minimum) * value / count
+      End Set
+    End Property
+
+    ''' <summary>
     ''' Gets or sets an expression applied to the slider value (variable x) before it is given
     ''' out. Nothing or empty means no expression.
     ''' </summary>
@@ -189,6 +220,12 @@ Namespace Grasshopper.Kernel.Special
 
 #Region "properties"
     Public Overrides ReadOnly Property ComponentGuid As Guid
+      Get
+        Return SliderGuid
+      End Get
+    End Property
+    ''' <summary>The component id of every number slider.</summary>
+    Public Shared ReadOnly Property SliderGuid As Guid
       Get
         Return New Guid("{57da07bd-ecab-415d-9d86-af36d7073abc}")
       End Get

@@ -279,7 +279,7 @@ Namespace Grasshopper.Kernel.Special
           Using transparent As HatchBrush = New HatchBrush(HatchStyle.LargeCheckerBoard, Color.White, Color.LightGray)
             ' The rendering origin is moved to the legend corner so the hatch pattern starts at
             ' the legend and not at the canvas origin. It is then put back for later fills.
-            Dim origin As Point = graphics.RenderingOrigin
+            Dim origin As System.Drawing.Point = graphics.RenderingOrigin
             graphics.RenderingOrigin = area.Location
             graphics.FillRectangle(transparent, area)
             graphics.RenderingOrigin = origin
@@ -690,7 +690,7 @@ Namespace Grasshopper.Kernel.Special
       Return text
     End Function
 
-    Public ReadOnly Property ClippingBox As BoundingBox
+    Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         EnsureLayout()
         Return m_3dClippingBox

@@ -136,6 +136,7 @@ Namespace Grasshopper.Kernel.Types
     End Property
     Private m_viewport As ModelDetailViewport
     Private m_ref_guid As Guid = Guid.Empty
+    Private m_objref As ObjRef
 
 
     Public Overrides Property ReferenceID() As Guid
@@ -251,7 +252,7 @@ Namespace Grasshopper.Kernel.Types
 
       If GetType(T).IsAssignableFrom(GH_TypeLib.t_rc_detailview) Then
         Dim _target = m_value.DuplicateShallow()
-        target = CType(_target, T)
+        target = CType(CObj(_target), T)
       Else
         Return If(m_viewport?.CastTo(Of T)(target), False)
       End If

@@ -242,7 +242,7 @@ Namespace Grasshopper.Kernel.Types
 
     Public Overrides Function ScriptVariable() As Object
       If (m_value Is Nothing) Then Return Nothing
-      Return New Display.DisplayMaterial(m_value)
+      Return New Rhino.Display.DisplayMaterial(m_value)
     End Function
 
     ''' <summary>
@@ -334,7 +334,7 @@ Namespace Grasshopper.Kernel.Types
           If (m_value IsNot Nothing) Then
             ' Full-brightness version of the diffuse colour, keeping its hue and saturation, used
             ' as the transparent colour.
-            Dim btnHSV As Display.ColorHSV = New Display.ColorHSV(m_value.Diffuse)
+            Dim btnHSV As Rhino.Display.ColorHSV = New Rhino.Display.ColorHSV(m_value.Diffuse)
             btnHSV.V = 1.0 'HSV Value
 
             Dim rsc As Material = New Material With {

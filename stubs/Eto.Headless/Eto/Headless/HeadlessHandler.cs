@@ -173,8 +173,9 @@ namespace Eto.Headless
       _values["Visible"] = true;
       _values["IsOpen"] = true;
       // as a native window does, one shown for the first time loads its controls first
-      if (Widget is Control control && !control.Loaded)
+      if (Widget is Control && !_values.ContainsKey("LoadRaised"))
       {
+        _values["LoadRaised"] = true;
         Raise("OnPreLoad", EventArgs.Empty);
         Raise("OnLoad", EventArgs.Empty);
         Raise("OnLoadComplete", EventArgs.Empty);

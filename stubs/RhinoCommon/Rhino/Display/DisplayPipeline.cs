@@ -47,6 +47,10 @@ namespace Rhino.Display
     public void DrawMeshWires(params object[] args) { }
     public void DrawMeshShaded(params object[] args) { }
     public void DrawMeshFalseColors(params object[] args) { }
+    public void DrawMeshesG2(params object[] args) { }
+    public void DrawInstanceDefinitionShaded(params object[] args) { }
+    /// <summary>The material for shading in the colour (diffuse), as the pipeline sets it up.</summary>
+    public DisplayMaterial SetupDisplayMaterial(System.Drawing.Color color) { return new DisplayMaterial(color); }
     public void DrawMeshVertices(params object[] args) { }
     public void DrawExtrusionWires(params object[] args) { }
     public void DrawSurface(params object[] args) { }

@@ -1,5 +1,5 @@
 // Stand-in for the CAD host's view capture: it draws the capture's objects as vector graphics,
-// one group per layer (curves as polylines, points as dots, text dots as text).
+// one group per layer (curves as polylines, points as dots, text dots as text); its bitmaps are blank (views draw nothing).
 using System;
 using System.Collections.Generic;
 using System.Drawing;

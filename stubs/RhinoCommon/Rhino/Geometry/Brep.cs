@@ -170,6 +170,7 @@ namespace Rhino.Geometry
       return new Brep(m_faces.Concat(caps));
     }
     public Collections.BrepEdgeList Edges => new Collections.BrepEdgeList(this);
+    public Collections.BrepTrimList Trims => new Collections.BrepTrimList(this);
     public Collections.BrepVertexList Vertices => new Collections.BrepVertexList(this);
     /// <summary>One outer loop per face (faces have no holes here).</summary>
     public Collections.BrepLoopList Loops => new Collections.BrepLoopList(Faces.Select(f => f.OuterLoop));

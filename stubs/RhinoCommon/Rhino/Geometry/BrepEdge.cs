@@ -32,6 +32,18 @@ namespace Rhino.Geometry
       }
       return result.ToArray();
     }
+    /// <summary>Indices (in Brep.Trims) of the face loop segments that run along the edge.</summary>
+    public int[] TrimIndices()
+    {
+      var result = new System.Collections.Generic.List<int>();
+      var trims = Brep.Trims;
+      for (int i = 0; i < trims.Count; i++)
+      {
+        var s = trims[i].Segment;
+        if ((s.From.EpsilonEquals(m_line.From, 1e-9) && s.To.EpsilonEquals(m_line.To, 1e-9)) || (s.From.EpsilonEquals(m_line.To, 1e-9) && s.To.EpsilonEquals(m_line.From, 1e-9))) result.Add(i);
+      }
+      return result.ToArray();
+    }
     /// <summary>One trim per face that uses the edge.</summary>
     public int TrimCount => AdjacentFaces().Length;
     public EdgeAdjacency Valence { get { int n = AdjacentFaces().Length; return n == 1 ? EdgeAdjacency.Naked : n == 2 ? EdgeAdjacency.Interior : n > 2 ? EdgeAdjacency.NonManifold : EdgeAdjacency.None; } }

@@ -240,6 +240,87 @@ namespace Rhino.Geometry
     public virtual bool Reverse() { return false; }
     public Curve DuplicateCurve() { return (Curve)Duplicate(); }
     public Curve ProjectToPlane(Plane plane) { return ProjectToPlane(this, plane); }
+    /// <summary>This curve refitted with the template's degree, knots and control point count (uniform cubic when subdFriendly),
+    /// through this curve's ends; maxDeviation runs from the farthest sample of this curve to the result. Null when the fit fails.</summary>
+    public Curve RebuildToMatchTemplateCurve(Curve template, bool flipSource, bool preserveEndTangents, bool subdFriendly, ref Line maxDeviation)
+    {
+      return CurveTemplateFit.Rebuild(this, template, flipSource, preserveEndTangents, subdFriendly, ref maxDeviation);
+    }
+    /// <summary>The closed curve as a polygon in plane coordinates: its polyline, or points sampled within the tolerance.</summary>
+    Clipper2Lib.PathD PlanePolygon(Plane plane, double tolerance)
+    {
+      if (!TryGetPolyline(out Polyline pl))
+      {
+        int n = 64;
+        var d = Domain;
+        // Doubles the sampling until the chord midpoints lie within the tolerance of the curve.
+        for (; n < 8192; n *= 2)
+        {
+          bool fine = true;
+          for (int i = 0; i < n && fine; i++)
+          {
+            Point3d a = PointAt(d.ParameterAt((double)i / n)), b = PointAt(d.ParameterAt((i + 1.0) / n)), m = PointAt(d.ParameterAt((i + 0.5) / n));
+            fine = (0.5 * (a + b)).DistanceTo(m) <= tolerance;
+          }
+          if (fine) break;
+        }
+        pl = new Polyline(Enumerable.Range(0, n).Select(i => PointAt(d.ParameterAt((double)i / n))));
+      }
+      var path = new Clipper2Lib.PathD();
+      int count = pl.Count > 1 && pl[0].DistanceTo(pl[pl.Count - 1]) <= tolerance ? pl.Count - 1 : pl.Count;
+      for (int i = 0; i < count; i++) { plane.ClosestParameter(pl[i], out double x, out double y); path.Add(new Clipper2Lib.PointD(x, y)); }
+      return path;
+    }
+    /// <summary>Where the point lies against the closed planar curve, measured in the plane.</summary>
+    public PointContainment Contains(Point3d testPoint, Plane plane, double tolerance)
+    {
+      if (!IsClosed || !testPoint.IsValid || !plane.IsValid) return PointContainment.Unset;
+      if (ClosestPoint(testPoint, out double t) && PointAt(t).DistanceTo(testPoint) <= tolerance) return PointContainment.Coincident;
+      plane.ClosestParameter(testPoint, out double x, out double y);
+      var r = Clipper2Lib.Clipper.PointInPolygon(new Clipper2Lib.PointD(x, y), PlanePolygon(plane, tolerance));
+      return r == Clipper2Lib.PointInPolygonResult.IsOutside ? PointContainment.Outside : PointContainment.Inside;
+    }
+    /// <summary>
+    /// The outlines of the union of the regions bounded by the closed coplanar curves (as polylines within the tolerance).
+    /// indexMap gives, for each input curve, the output outline whose region holds it. Empty when the curves are not closed and coplanar.
+    /// </summary>
+    public static Curve[] CreateBooleanUnion(IEnumerable<Curve> curves, double tolerance, out int[] indexMap)
+    {
+      indexMap = new int[0];
+      var list = curves?.ToList() ?? new List<Curve>();
+      if (list.Count == 0 || list.Any(c => c == null || !c.IsClosed) || !list[0].TryGetPlane(out Plane plane, tolerance)) return new Curve[0];
+      if (list.Any(c => !c.TryGetPlane(out Plane p, tolerance) || Math.Abs(plane.DistanceTo(p.Origin)) > tolerance || Math.Abs(Math.Abs(p.ZAxis * plane.ZAxis) - 1) > RhinoMath.SqrtEpsilon)) return new Curve[0];
+      var inputs = new Clipper2Lib.PathsD();
+      foreach (var c in list)
+      {
+        var path = c.PlanePolygon(plane, tolerance);
+        if (Clipper2Lib.Clipper.Area(path) < 0) path.Reverse();
+        inputs.Add(path);
+      }
+      int digits = Math.Max(0, Math.Min(8, (int)Math.Ceiling(-Math.Log10(Math.Max(tolerance, 1e-8))) + 1));
+      var result = Clipper2Lib.Clipper.Union(inputs, new Clipper2Lib.PathsD(), Clipper2Lib.FillRule.NonZero, digits);
+      var outputs = result.Where(p => p.Count >= 3).ToList();
+      var map = new int[list.Count];
+      for (int i = 0; i < list.Count; i++)
+      {
+        // The smallest outer outline holding a corner of the input.
+        map[i] = -1; double best = double.MaxValue;
+        for (int k = 0; k < outputs.Count; k++)
+        {
+          double area = Clipper2Lib.Clipper.Area(outputs[k]);
+          if (area <= 0 || area >= best) continue;
+          if (Clipper2Lib.Clipper.PointInPolygon(inputs[i][0], outputs[k]) == Clipper2Lib.PointInPolygonResult.IsOutside) continue;
+          map[i] = k; best = area;
+        }
+      }
+      indexMap = map;
+      return outputs.Select(p =>
+      {
+        var pl = new Polyline(p.Select(q => plane.PointAt(q.x, q.y)));
+        pl.Add(pl[0]);
+        return (Curve)new PolylineCurve(pl);
+      }).ToArray();
+    }
     /// <summary>A copy projected onto the plane along its normal.</summary>
     public static Curve ProjectToPlane(Curve curve, Plane plane)
     {

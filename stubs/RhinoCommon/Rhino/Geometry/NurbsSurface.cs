@@ -11,6 +11,8 @@ namespace Rhino.Geometry
     internal int m_order_u, m_order_v;
     internal Point4d[,] m_cv;        // weighted (x*w, y*w, z*w, w)
     internal double[] m_knots_u, m_knots_v; // order + count - 2 knots each
+    public Collections.NurbsSurfaceKnotList KnotsU => new Collections.NurbsSurfaceKnotList(this, 0);
+    public Collections.NurbsSurfaceKnotList KnotsV => new Collections.NurbsSurfaceKnotList(this, 1);
 
     NurbsSurface() { }
     /// <summary>Ruled surfaces between curves are not modelled: null.</summary>

@@ -125,6 +125,19 @@ namespace Rhino.PlugIns
       catch (Exception ex) { detail = ex.Message; return false; }
     }
 
+    /// <summary>
+    /// The copy of a plug-in file built for the running framework, where the file sits in a folder
+    /// per framework (net48, net7.0...) beside its siblings; any other file is its own copy.
+    /// </summary>
+    internal static string GetMultiTargetPath(string path)
+    {
+      var dir = System.IO.Path.GetDirectoryName(path);
+      var name = System.IO.Path.GetFileName(dir);
+      if (string.IsNullOrEmpty(name) || !name.StartsWith("net", StringComparison.OrdinalIgnoreCase)) return path;
+      var own = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(dir), "net48", System.IO.Path.GetFileName(path));
+      return System.IO.File.Exists(own) ? own : path;
+    }
+
     /// <summary>The plug-ins the host has loaded, in load order.</summary>
     internal static IEnumerable<PlugIn> Loaded => s_loaded;
 

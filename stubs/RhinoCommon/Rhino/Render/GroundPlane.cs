@@ -14,6 +14,9 @@ namespace Rhino.Render
     public Geometry.Vector2d TextureOffset { get; set; }
     public Geometry.Vector2d TextureSize { get; set; } = new Geometry.Vector2d(1, 1);
     public double TextureRotation { get; set; }
+    /// <summary>Whether the texture offset (and size) keep their x and y equal when one is edited.</summary>
+    public bool TextureOffsetLocked { get; set; }
+    public bool TextureSizeLocked { get; set; } = true;
     public void Dispose() { }
   }
 }

@@ -33,6 +33,33 @@ namespace Rhino.Render
     public string Snapshot { get; set; }
     public string SpecificViewport { get; set; }
 
+    public Display.BackgroundStyle BackgroundStyle { get; set; } = Display.BackgroundStyle.SolidColor;
+    public Dithering Dithering { get; } = new Dithering();
+    public LinearWorkflow LinearWorkflow { get; } = new LinearWorkflow();
+    public RenderChannels RenderChannels { get; } = new RenderChannels();
+
+    /// <summary>A copy of the settings (with copies of the sun, skylight, ground plane and the other groups), for the same document.</summary>
+    public RenderSettings Duplicate()
+    {
+      var copy = new RenderSettings(m_doc);
+      CopyProperties(this, copy);
+      foreach (var kv in m_environment_ids) copy.m_environment_ids[kv.Key] = kv.Value;
+      foreach (var kv in m_environment_overrides) copy.m_environment_overrides[kv.Key] = kv.Value;
+      return copy;
+    }
+    // Settable properties are copied; groups without a setter are copied into the copy's own group.
+    static void CopyProperties(object from, object to)
+    {
+      foreach (var p in from.GetType().GetProperties())
+      {
+        if (p.GetIndexParameters().Length > 0 || !p.CanRead) continue;
+        var value = p.GetValue(from);
+        if (p.CanWrite && p.GetSetMethod() != null) p.SetValue(to, value);
+        else if (value != null && p.DeclaringType == from.GetType() && value.GetType().Namespace == typeof(RenderSettings).Namespace && !(value is System.Collections.IEnumerable))
+          CopyProperties(value, p.GetValue(to));
+      }
+    }
+
     /// <summary>The settings with their current values (the document keeps them up to date).</summary>
     public RenderSettings UpdateDefaults() { return this; }
     public Guid RenderEnvironmentId(EnvironmentUsage usage) { return m_environment_ids.TryGetValue(usage, out var id) ? id : Guid.Empty; }

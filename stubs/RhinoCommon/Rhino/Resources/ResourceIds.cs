@@ -135,6 +135,7 @@ namespace Rhino.Resources
     public const string Svg_EdgeContinuitySvg = "Svg_EdgeContinuitySvg";
     public const string Svg_ExtrudeAlongCurveSvg = "Svg_ExtrudeAlongCurveSvg";
     public const string Svg_GlobalEdgeContinuitySvg = "Svg_GlobalEdgeContinuitySvg";
+    public const string Svg_GrasshopperSvg = "Svg_GrasshopperSvg";
     public const string Svg_GroupedLayout16x16Svg = "Svg_GroupedLayout16x16Svg";
     public const string Svg_HatchSvg = "Svg_HatchSvg";
     public const string Svg_ImportAnnotationStylesSvg = "Svg_ImportAnnotationStylesSvg";

@@ -23,6 +23,8 @@ namespace Rhino.Runtime
     public void Set(string name, RhinoDoc value) { m_values[name] = value; }
     public void Set(string name, IntPtr value) { m_values[name] = value; }
     public void Set(string name, DocObjects.ViewportInfo value) { m_values[name] = value; }
+    public void Set(string name, Geometry.GeometryBase value) { m_values[name] = new[] { value }; }
+    public void Set(string name, IEnumerable<Geometry.GeometryBase> values) { m_values[name] = new List<Geometry.GeometryBase>(values).ToArray(); }
     public void SetWindowHandle(string name, IntPtr value) { m_values[name] = value; }
     public void SetWindowImageHandle(string name, IntPtr value) { m_values[name] = value; }
 
@@ -46,6 +48,7 @@ namespace Rhino.Runtime
     public bool TryGetStrings(string name, out string[] value) { return TryGet(name, out value); }
     public bool TryGetGuids(string name, out Guid[] value) { return TryGet(name, out value); }
     public bool TryGetViewport(string name, out DocObjects.ViewportInfo value) { return TryGet(name, out value); }
+    public bool TryGetGeometry(string name, out Geometry.GeometryBase[] value) { return TryGet(name, out value); }
     public void Dispose() { }
   }
 }

@@ -32,6 +32,11 @@ namespace Rhino.Runtime
       }
     }
 
+    /// <summary>The document the script's context names (scriptcontext.doc).</summary>
+    public object ScriptContextDoc { get; set; }
+    /// <summary>The command the script runs for, if any.</summary>
+    public Commands.Command ScriptContextCommand { get; set; }
+
     /// <summary>Runs the script in this scope; false when it does not compile or fails.</summary>
     public abstract bool ExecuteScript(string script);
 

@@ -7,6 +7,37 @@ namespace Rhino.Runtime
 {
   public static class TextFields
   {
+    /// <summary>A block attribute a block definition's text asks for: its key, the prompt and the value it starts with.</summary>
+    public class InstanceAttributeField
+    {
+      internal InstanceAttributeField(string key, string prompt, string defaultValue) { Key = key; Prompt = prompt; DefaultValue = defaultValue; }
+      public string Key { get; }
+      public string Prompt { get; }
+      public string DefaultValue { get; }
+    }
+
+    static readonly System.Text.RegularExpressions.Regex s_block_attribute = new System.Text.RegularExpressions.Regex(
+      "%<\\s*BlockAttributeText\\(\\s*\"((?:[^\"\\\\]|\\\\.)*)\"(?:\\s*,\\s*\"((?:[^\"\\\\]|\\\\.)*)\")?(?:\\s*,\\s*\"((?:[^\"\\\\]|\\\\.)*)\")?\\s*\\)\\s*>%");
+
+    /// <summary>
+    /// The BlockAttributeText("key", "prompt", "default") fields in the texts of the block
+    /// definition, in object order and, within a text, in the order they stand (a key may repeat).
+    /// </summary>
+    public static InstanceAttributeField[] GetInstanceAttributeFields(DocObjects.InstanceDefinition instanceDefinition)
+    {
+      var fields = new List<InstanceAttributeField>();
+      if (instanceDefinition == null) return fields.ToArray();
+      foreach (var obj in instanceDefinition.GetObjects())
+      {
+        if (!(obj?.Geometry is Geometry.AnnotationBase annotation)) continue;
+        foreach (System.Text.RegularExpressions.Match m in s_block_attribute.Matches(annotation.PlainTextWithFields ?? string.Empty))
+          fields.Add(new InstanceAttributeField(Unescape(m.Groups[1].Value), Unescape(m.Groups[2].Value), Unescape(m.Groups[3].Value)));
+      }
+      return fields.ToArray();
+    }
+
+    static string Unescape(string s) { return System.Text.RegularExpressions.Regex.Replace(s ?? string.Empty, "\\\\(.)", "$1"); }
+
     /// <summary>The formula with its text fields evaluated.</summary>
     public static bool TryFormat(string formula, RhinoDoc doc, out string result)
     {

@@ -81,6 +81,16 @@ namespace Rhino.UI
 
     /// <summary>A host screen point as an Eto screen point (this host's screens have one pixel per unit).</summary>
     public static Eto.Drawing.PointF ToEtoScreen(this Geometry.Point2d point, Eto.Forms.Screen screen) { return new Eto.Drawing.PointF((float)point.X, (float)point.Y); }
+    static readonly System.Collections.Generic.Dictionary<string, Eto.Drawing.Rectangle> s_positions = new System.Collections.Generic.Dictionary<string, Eto.Drawing.Rectangle>();
+    /// <summary>Keeps the window's place and size (by its type) for RestorePosition, for the session.</summary>
+    public static void SavePosition(this Eto.Forms.Window window) { if (window != null) s_positions[window.GetType().FullName] = new Eto.Drawing.Rectangle(window.Location, window.Size); }
+    /// <summary>Puts the window back where SavePosition left a window of its type; false when none was saved.</summary>
+    public static bool RestorePosition(this Eto.Forms.Window window)
+    {
+      if (window == null || !s_positions.TryGetValue(window.GetType().FullName, out var r)) return false;
+      window.Location = r.Location; window.Size = r.Size;
+      return true;
+    }
     /// <summary>Shows the form as a window owned by the host's main window for the document.</summary>
     public static void Show(this Eto.Forms.Form form, RhinoDoc doc) { form.Show(); }
     /// <summary>Runs a viewport pick for a dialog's pick button: with no window to hide, the pick runs straight away.</summary>

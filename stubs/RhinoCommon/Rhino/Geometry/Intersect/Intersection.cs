@@ -154,6 +154,27 @@ namespace Rhino.Geometry.Intersect
       plane.ClosestParameter(p, out double u, out double v);
       events.Add(new IntersectionEvent { PointA = p, PointA2 = p, PointB = plane.PointAt(u, v), PointB2 = plane.PointAt(u, v), ParameterA = t, ParameterB = u, OverlapA = new Interval(t, t), OverlapB = new Interval(u, v) });
     }
+    /// <summary>Points where the curve crosses itself, found between the non-adjacent segments of its sampled polyline.</summary>
+    public static CurveIntersections CurveSelf(Curve curve, double tolerance)
+    {
+      if (curve == null) return null;
+      const int n = 256;
+      var d = curve.Domain;
+      var p = Enumerable.Range(0, n + 1).Select(i => curve.PointAt(d.ParameterAt((double)i / n))).ToArray();
+      var events = new System.Collections.Generic.List<IntersectionEvent>();
+      double tol = Math.Max(tolerance, RhinoMath.ZeroTolerance);
+      for (int i = 0; i < n; i++)
+        for (int j = i + 2; j < n; j++)
+        {
+          if (curve.IsClosed && i == 0 && j == n - 1) continue;
+          var la = new Line(p[i], p[i + 1]); var lb = new Line(p[j], p[j + 1]);
+          if (!LineLine(la, lb, out double s, out double t, 0, true)) continue;
+          if (la.PointAt(s).DistanceTo(lb.PointAt(t)) > tol) continue;
+          double ta = d.ParameterAt((i + s) / n), tb = d.ParameterAt((j + t) / n);
+          events.Add(new IntersectionEvent { PointA = curve.PointAt(ta), PointA2 = curve.PointAt(ta), PointB = curve.PointAt(tb), PointB2 = curve.PointAt(tb), ParameterA = ta, ParameterB = tb, OverlapA = new Interval(ta, ta), OverlapB = new Interval(tb, tb) });
+        }
+      return new CurveIntersections(events);
+    }
     /// <summary>Crossings of two curves found between their sampled polylines; overlaps are not detected.</summary>
     public static CurveIntersections CurveCurve(Curve curveA, Curve curveB, double tolerance, double overlapTolerance)
     {

@@ -16,5 +16,7 @@ namespace Rhino.UI.Controls
     public string ResourceId { get; set; }
     /// <summary>Whether the icon is drawn with the host's overlay badge (nothing is drawn here).</summary>
     public bool UseOverlayIcon { get; set; }
+    /// <summary>Whether the button takes the keyboard focus when tabbed to or clicked.</summary>
+    public bool CanFocus { get; set; } = true;
   }
 }

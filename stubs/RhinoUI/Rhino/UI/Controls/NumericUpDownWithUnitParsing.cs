@@ -8,6 +8,9 @@ namespace Rhino.UI.Controls
   {
     public NumericUpDownWithUnitParsing() : this(false) { }
     public NumericUpDownWithUnitParsing(bool snapForSizingMode = false, bool useKeyDown = false) { MinValue = double.MinValue; MaxValue = double.MaxValue; }
+    /// <summary>A box that reads typed numbers with units (useParsing), or plain numbers.</summary>
+    public NumericUpDownWithUnitParsing(bool useParsing) : this(false, false) { UseParsing = useParsing; }
+    public bool UseParsing { get; } = true;
     public bool ShowStepper { get; set; } = true;
     /// <summary>True when Enter in the box commits the value rather than going to the dialog's default button.</summary>
     public bool WantReturn { get; set; }

@@ -53,5 +53,9 @@ namespace Rhino.UI.Controls
     public bool ShowSettings { get; set; } = true;
     public bool NewUIStyle { get; set; }
     public bool ShowText { get; set; } = true;
+    /// <summary>Drawing options of the slider: end marks, the value text above the bar, the range labels.</summary>
+    public bool DrawEndLines { get; set; }
+    public bool DrawTextOnTop { get; set; }
+    public bool DrawTextLabels { get; set; }
   }
 }

@@ -1,0 +1,372 @@
+using System;
+using System.Linq;
+using Commands.Commands.Calc.Views;
+using Commands.Commands.MacroEditorCommand;
+using Eto.Headless;
+using Rhino.DocObjects;
+using Rhino.Geometry;
+using Eto.Forms;
+using Rhino;
+using Rhino.UI;
+using Xunit;
+
+namespace Tests
+{
+  /// <summary>The feature folders of part 003: their commands run from the host's registry, their panels on the headless platform.</summary>
+  [Collection("Host commands")]
+  public class CommandsFeatureTests
+  {
+    static void RegisterCalculatorPanel()
+    {
+      // As the plug-in registers it at load.
+      if (!Panels.IsPanelRegistered(CalculatorPanel.PanelId))
+        Panels.RegisterPanel(null, typeof(CalculatorPanel), "Calculator", (System.Drawing.Icon)null, "", PanelType.System);
+    }
+
+    static void Press(Control panel, params string[] keys)
+    {
+      var buttons = ((Container)panel).Children.OfType<Button>().ToList();
+      foreach (var key in keys)
+        buttons.First(b => b.Text == key && IsShown(b, panel)).PerformClick();
+    }
+
+    // A button belongs to the calculator on show when its view is the panel's current content.
+    static bool IsShown(Control c, Control panel)
+    {
+      for (var p = c.Parent; p != null && p != panel; p = p.Parent)
+        if (p.Parent is Panel holder && holder.Content != p) return false;
+      return true;
+    }
+
+    static string Display(Control panel)
+    {
+      return ((Container)panel).Children.OfType<TextBox>().First(t => IsShown(t, panel)).Text;
+    }
+
+    [Fact]
+    public void CalcOpensTheCalculatorPanelAndItsKeysCompute()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        RegisterCalculatorPanel();
+        s.Run("-Calc Show");
+        Assert.True(Panels.IsPanelVisible(CalculatorPanel.PanelId));
+        var panel = CalculatorPanel.Panel;
+        Assert.NotNull(panel);
+        Press(panel, "7", "+", "8", "x", "2", "=");
+        Assert.Equal("30", Display(panel));
+        s.Run("-Calc Hide");
+        Assert.False(Panels.IsPanelVisible(CalculatorPanel.PanelId));
+      }
+    }
+
+    [Fact]
+    public void CalcRpnSwitchesThePanelToTheStackCalculator()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        RegisterCalculatorPanel();
+        s.Run("-CalcRPN Show");
+        var panel = CalculatorPanel.Panel;
+        Press(panel, "3", "Enter", "4", "-", "2", "÷");
+        Assert.Equal("-0.5", Display(panel));
+        s.Run("-CalcRPN Hide");
+      }
+    }
+    [Fact]
+    public void MacroEditorPanelRunsTheTypedMacro()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // As the plug-in registers it at load.
+        if (!Panels.IsPanelRegistered(MacroEditorPanel.PanelId))
+          Panels.RegisterPanel(null, typeof(MacroEditorPanel), "Macro Editor", (System.Drawing.Icon)null, "");
+        s.Run("-MacroEditor Visible=Yes \"\"");
+        Assert.True(Panels.IsPanelVisible(MacroEditorPanel.PanelId));
+        var panel = Panels.GetPanel<MacroEditorPanel>(s.Doc);
+        panel.Children.OfType<TextArea>().Single().Text = "Point 4,5,6";
+        panel.Children.OfType<Button>().First(b => b.ToolTip == "Run").PerformClick();
+        var point = Assert.IsType<PointObject>(Assert.Single(s.Doc.Objects));
+        Assert.Equal(new Point3d(4, 5, 6), point.PointGeometry.Location);
+        s.Run("-MacroEditor Visible=No \"\"");
+        Assert.False(Panels.IsPanelVisible(MacroEditorPanel.PanelId));
+      }
+    }
+
+    [Fact]
+    public void PointCloudAnalysisColoursThePointsByValueOnOk()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var cloud = new PointCloud();
+        for (int i = 0; i < 3; i++)
+        {
+          cloud.Add(new Point3d(i, 0, 0));
+          cloud[i].PointValue = 5.0 * i;
+        }
+        var id = s.Doc.Objects.AddPointCloud(cloud);
+        EventHandler<ShowingEventArgs> ok = (sender, e) => (e.Widget as Rhino.UI.Forms.CommandDialog)?.OkButton.PerformClick();
+        HeadlessPlatform.Showing += ok;
+        try { s.Run("TestPointCloudAnalysis " + id + " \"\""); }
+        finally { HeadlessPlatform.Showing -= ok; }
+        Assert.Contains("Applied analysis colors to 1 point cloud(s).", s.Text);
+        var colored = (PointCloud)s.Doc.Objects.FindId(id).Geometry;
+        Assert.True(colored.ContainsColors);
+        var low = colored[0].Color;
+        var high = colored[2].Color;
+        Assert.True(low.B > low.R, "the lowest value takes the blue end of the ramp");
+        Assert.True(high.R > high.B, "the highest value takes the red end of the ramp");
+      }
+    }
+
+    [Fact]
+    public void GeometricToleranceRefusesWithoutItsSymbolFont()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // The symbol font is not installed here: the command says so before any dialog opens.
+        int shown = 0;
+        EventHandler<ShowingEventArgs> count = (sender, e) => shown++;
+        HeadlessPlatform.Showing += count;
+        try { s.Run("GeometricTolerance"); }
+        finally { HeadlessPlatform.Showing -= count; }
+        Assert.Contains("Geometric tolerance font missing.", s.Text);
+        Assert.Equal(0, shown);
+        Assert.Empty(s.Doc.Objects);
+      }
+    }
+    static Guid AddTaggedBlock(RhinoDoc doc)
+    {
+      int index = doc.InstanceDefinitions.Add("Unit", "", Point3d.Origin, new GeometryBase[] { new Point(Point3d.Origin) });
+      var attributes = new ObjectAttributes();
+      attributes.SetUserString("Part", "A, 1");
+      return doc.Objects.AddInstanceObject(index, Transform.Translation(1, 2, 3), attributes);
+    }
+
+    [Fact]
+    public void ExportBlockAttributesWritesTheBlockPropertiesAndAttributesAsCsv()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = AddTaggedBlock(s.Doc);
+        var path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "blocks-" + Guid.NewGuid().ToString("N") + ".csv");
+        try
+        {
+          s.Run("-ExportBlockAttributes " + id + " \"\" " + path);
+          Assert.Contains("File successfully saved as", s.Text);
+          var lines = System.IO.File.ReadAllLines(path);
+          Assert.Equal(2, lines.Length);
+          Assert.Equal("Name,Description,URL,URL Description,Id,Layer,X,Y,Z,Nesting level,Part".Split(',').Length, lines[0].Split(',').Length);
+          Assert.StartsWith("Unit,,,,", lines[1]);
+          Assert.Contains(",1.0,2.0,3.0,1,\"A, 1\"", lines[1]);
+        }
+        finally { System.IO.File.Delete(path); }
+      }
+    }
+
+    [Fact]
+    public void ExportBlockAttributesDialogChoosesTheColumns()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = AddTaggedBlock(s.Doc);
+        var path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "blocks-" + Guid.NewGuid().ToString("N") + ".csv");
+        EventHandler<ShowingEventArgs> answer = (sender, e) =>
+        {
+          if (e.Widget is Rhino.UI.Forms.CommandDialog dialog)
+          {
+            // Keep the block name and the attribute only, then OK.
+            var vm = dialog.GetType().GetProperty("ViewModel").GetValue(dialog);
+            foreach (var name in new[] { "BlockPropertiesCollection", "BlockAttributesCollection" })
+              foreach (var item in (System.Collections.IEnumerable)vm.GetType().GetProperty(name).GetValue(vm))
+              {
+                var itemName = (string)item.GetType().GetProperty("Name").GetValue(item);
+                item.GetType().GetProperty("Selected").SetValue(item, itemName == "Name" || itemName == "Part");
+              }
+            dialog.OkButton.PerformClick();
+          }
+          else if (e.Widget is SaveFileDialog save)
+          {
+            save.FileName = path;
+            e.Result = DialogResult.Ok;
+          }
+        };
+        HeadlessPlatform.Showing += answer;
+        try
+        {
+          s.Doc.Objects.Select(id);
+          s.Run("ExportBlockAttributes");
+          Assert.Equal(new[] { "Name,Part", "Unit,\"A, 1\"" }, System.IO.File.ReadAllLines(path));
+        }
+        finally
+        {
+          HeadlessPlatform.Showing -= answer;
+          System.IO.File.Delete(path);
+        }
+      }
+    }
+    [Fact]
+    public void AlerterPageSetsTheWatchAndRunsTheCommandsWhenTheWatchedCommandEnds()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        Assert.NotNull(Commands.Commands.Alerter.AlerterCommand.Instance); // made by the registry
+        // The Options page the plug-in adds: its view model writes the command's settings on Apply.
+        var pageType = typeof(Commands.Commands.Alerter.AlerterCommand).Assembly.GetType("Commands.Commands.Alerter.AlerterPage");
+        var host = (Rhino.UI.Internal.OptionsPages.OptionsPageHost)pageType.GetMethod("NewHost").Invoke(null, null);
+        var page = (Container)host.PageControl;
+        var boxes = page.Children.OfType<CheckBox>().ToList();
+        boxes.Single(b => b.Text == "Enable command alerting").Checked = true;
+        boxes.Single(b => b.Text == "Run Rhino commands").Checked = true;
+        var areas = page.Children.OfType<TextArea>().ToList();
+        areas[0].Text = "Point";
+        areas[1].Text = "Point 9,9,9";
+        try
+        {
+          Assert.True(host.OnApply());
+          s.Run("Point 1,1,1");
+          // The alert runs when the host next idles.
+          typeof(RhinoApp).GetMethod("RaiseIdle", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).Invoke(null, null);
+          var xs = s.Doc.Objects.OfType<PointObject>().Select(p => p.PointGeometry.Location.X).OrderBy(x => x).ToArray();
+          Assert.Equal(new[] { 1.0, 9.0 }, xs);
+        }
+        finally { Commands.Commands.Alerter.AlerterCommand.Instance.Enabled = false; }
+      }
+    }
+    [Fact]
+    public void RestoreLayerStateRestoresTheSavedLayerSettings()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        int index = s.Doc.Layers.Add("Walls", System.Drawing.Color.Red);
+        s.Doc.NamedLayerStates.Save("Plan", Guid.Empty);
+        var layer = s.Doc.Layers[index];
+        var changed = new Layer();
+        changed.CopyAttributesFrom(layer);
+        changed.IsVisible = false;
+        changed.Color = System.Drawing.Color.Blue;
+        s.Doc.Layers.Modify(changed, index, true);
+
+        // The layer state manager fills in the command's request, then runs it by name.
+        var command = Commands.Commands.LayerStateManager.RestoreLayerStateCommand.Instance;
+        command.Name = "Plan";
+        command.Properties = Rhino.DocObjects.Tables.RestoreLayerProperties.Visible;
+        s.Run("RestoreLayerState");
+        Assert.Contains("Layer state \"Plan\" restored.", s.Text);
+        Assert.True(s.Doc.Layers[index].IsVisible);
+        Assert.Equal(System.Drawing.Color.Blue.ToArgb(), s.Doc.Layers[index].Color.ToArgb()); // colour not asked for
+        Assert.Null(command.Name); // the request is used once
+
+        s.Run("RestoreLayerState");
+        Assert.Contains("Command RestoreLayerState: Nothing", s.Text);
+      }
+    }
+    [Fact]
+    public void SetActiveLayoutActivatesTheRequestedPageView()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var first = s.Doc.Views.AddPageView("Sheet 1");
+        var second = s.Doc.Views.AddPageView("Sheet 2");
+        s.Doc.Views.ActiveView = first;
+        // The Layouts panel asks for a page by its serial number, then runs the command by name.
+        Commands.Commands.Layouts.SetActiveLayoutCommand.Instance.PageViewRuntimeSerialNumber = second.RuntimeSerialNumber;
+        s.Run("SetActiveLayout");
+        Assert.Same(second, s.Doc.Views.ActiveView);
+        Assert.Equal(0u, Commands.Commands.Layouts.SetActiveLayoutCommand.Instance.PageViewRuntimeSerialNumber);
+        // The command keeps itself out of the commands Enter repeats.
+        Assert.Contains("SetActiveLayout", Rhino.ApplicationSettings.NeverRepeatList.CommandNames());
+      }
+    }
+      [Fact]
+    public void ViewCaptureToClipboardTakesItsSizeFromTheOptionsAndKeepsItForTheDialog()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Doc.Views.Add("Top", Rhino.Display.DefinedViewportProjection.Top, new System.Drawing.Rectangle(0, 0, 800, 600), false);
+        // Scripted: the size starts from the 800 x 600 viewport; a new width keeps the aspect ratio.
+        s.Run("-ViewCaptureToClipboard LockApectRatio=Yes Width=400 \"\"");
+        Assert.Contains("Command ViewCaptureToClipboard: Success", s.Text);
+        // Interactive: the dialog's panel shows the kept size in pixels; its OK captures.
+        string pixels = null;
+        EventHandler<ShowingEventArgs> ok = (sender, e) =>
+        {
+          if (e.Widget is Rhino.UI.Forms.CommandDialog dialog)
+          {
+            var model = dialog.DataContext;
+            pixels = (string)model.GetType().GetProperty("ResolutionInPixels").GetValue(model);
+            model.GetType().GetProperty("Unit").SetValue(model, Enum.Parse(model.GetType().GetProperty("Unit").PropertyType, "Inches"));
+            model.GetType().GetProperty("Unit").SetValue(model, Enum.Parse(model.GetType().GetProperty("Unit").PropertyType, "Pixels"));
+            Assert.Equal(pixels, (string)model.GetType().GetProperty("ResolutionInPixels").GetValue(model));
+            dialog.OkButton.PerformClick();
+          }
+        };
+        HeadlessPlatform.Showing += ok;
+        try { s.Run("ViewCaptureToClipboard"); }
+        finally { HeadlessPlatform.Showing -= ok; }
+        Assert.Equal("400 x 300 pixels", pixels);
+        Assert.EndsWith("Command ViewCaptureToClipboard: Success" + Environment.NewLine, s.Text);
+      }
+    }
+      [Fact]
+    public void MissingAssetsReportsTheLinkedBlockWhoseFileIsGone()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var missing = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "gone-" + Guid.NewGuid().ToString("N") + ".3dm");
+        int index = s.Doc.InstanceDefinitions.Add("Linked", "", Point3d.Origin, new GeometryBase[] { new Point(Point3d.Origin) });
+        s.Doc.InstanceDefinitions.ModifySourceArchive(index, Rhino.FileIO.FileReference.CreateFromFullPath(missing), InstanceDefinitionUpdateType.Linked, true);
+        // The status bar asks the command's callback for its tooltip.
+        using (var args = new Rhino.Runtime.NamedParametersEventArgs())
+        {
+          args.Set("docSerial", s.Doc.RuntimeSerialNumber);
+          Rhino.Runtime.HostUtils.ExecuteNamedCallback("Rhino.MissingAssets.DocumentMissingAssetsInfo", args);
+          Assert.True(args.TryGetBool("hasMissingAssets", out bool has) && has);
+          Assert.True(args.TryGetString("tooltip", out string tooltip));
+          Assert.Contains("1 missing block definition(s)", tooltip);
+        }
+        // The command's dialog lists the file on its Blocks page; Continue closes it.
+        string[] listed = null;
+        EventHandler<ShowingEventArgs> answer = (sender, e) =>
+        {
+          if (e.Widget is Dialog<bool> dialog)
+          {
+            // Each tab shows its count; tabs with nothing to report are left out.
+            var page = dialog.Children.OfType<TabControl>().Single().Pages.Single(p => p.Text == "Blocks (1)");
+            var tree = page.Children.OfType<TreeGridView>().Single();
+            listed = ((TreeGridItemCollection)tree.DataStore).Cast<TreeGridItem>().Select(i => (string)i.GetType().GetProperty("Name").GetValue(i)).ToArray();
+            dialog.Children.OfType<Button>().Single(b => b.Text == "Continue").PerformClick();
+          }
+        };
+        HeadlessPlatform.Showing += answer;
+        try { s.Run("MissingAssets"); }
+        finally { HeadlessPlatform.Showing -= answer; }
+        Assert.Equal(new[] { missing }, listed);
+        Assert.Contains("Command MissingAssets: Success", s.Text);
+      }
+    }
+      [Fact]
+    public void WindowLayoutImportsALayoutFileAndRestoresItByName()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var folder = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "layouts-" + Guid.NewGuid().ToString("N"));
+        System.IO.Directory.CreateDirectory(folder);
+        var file = System.IO.Path.Combine(folder, "Drafting.rhw");
+        System.IO.File.WriteAllText(file, "<layout />");
+        try
+        {
+          s.Run("-WindowLayout Import " + file + " \"\"");
+          Assert.Contains("Window layout \"Drafting\" imported.", s.Text);
+          s.Run("-WindowLayout drafting");
+          Assert.Equal("Drafting", Rhino.UI.Internal.TabPanels.WindowLayouts.Current.Name);
+          Assert.Contains("Command WindowLayout: Success", s.Text);
+          s.Run("-WindowLayout Missing");
+          Assert.Contains("Window layout \"Missing\" not found.", s.Text);
+          Assert.Contains("Command WindowLayout: Failure", s.Text);
+        }
+        finally { System.IO.Directory.Delete(folder, true); }
+      }
+    }
+  }
+}

@@ -1,0 +1,63 @@
+Imports System.Drawing
+Imports System.IO
+Imports Grasshopper.GUI
+Imports Grasshopper.GUI.MRU
+Imports Grasshopper.Kernel
+
+''' <summary>The editor's GUI pieces of part 005 that work without a window on screen.</summary>
+Public Class GrasshopperGuiTests
+
+  <Fact>
+  Public Sub RecentFilesKeepOneRecordPerPathAndReadBackFromTheirFile()
+    Dim file As String = Path.Combine(Path.GetTempPath(), "mru_" & Guid.NewGuid().ToString("N") & ".txt")
+    Try
+      Dim mru As New GH_MRU_Server(file)
+      mru.AppendRecentFileRecord(New DateTime(2020, 1, 1), "/a/first.gh")
+      mru.AppendRecentFileRecord(New DateTime(2021, 1, 1), "/a/second.gh")
+      ' Saving the first file again replaces its record (paths compare without case) and makes it newest.
+      mru.AppendRecentFileRecord(New DateTime(2022, 1, 1), "/A/FIRST.gh")
+      Assert.Equal(2, mru.RecordCount)
+      mru.WriteList()
+
+      Dim again As New GH_MRU_Server(file)
+      Assert.Equal({"/a/second.gh", "/A/FIRST.gh"}, again.Records.Select(Function(r) r.FilePath).ToArray())
+      Assert.Equal(New DateTime(2022, 1, 1), again.Records(1).FileDate)
+    Finally
+      If IO.File.Exists(file) Then IO.File.Delete(file)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub FontPickerGivesBackTheFontItWasSetTo()
+    Dim family As FontFamily = SystemFonts.DefaultFont.FontFamily
+    Using picker As New GH_FontPicker()
+      picker.SelectedFont = New Font(family, 13.0F, FontStyle.Bold)
+      Dim font As Font = picker.SelectedFont
+      Assert.Equal(family.Name, font.FontFamily.Name)
+      Assert.Equal(13.0F, font.SizeInPoints)
+      Assert.True(font.Bold)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub PreviewColourPresetsReachTheMaterialSettings()
+    Dim folder As String = Path.Combine(Path.GetTempPath(), "ghsettings_" & Guid.NewGuid().ToString("N"))
+    Dim oldFolder As String = GH_SettingsServer.SettingsFolder
+    GH_SettingsServer.SettingsFolder = folder
+    Try
+      Using dialog As New GH_DocumentPreviewSettings()
+        ' An empty store gives the default presets, and saving writes them all.
+        dialog.LoadPresets()
+        dialog.SavePresets()
+      End Using
+      Dim stored As New GH_SettingsServer("grasshopper_materials")
+      Assert.Equal(28, stored.GetValue("Count", 0))
+      Assert.Equal(Color.FromArgb(50, 50, 50).ToArgb(), stored.GetValue("Preset_1", Color.White).ToArgb())
+      Assert.Equal(Color.FromArgb(100, 200, 255).ToArgb(), stored.GetValue("Preset_28", Color.White).ToArgb())
+    Finally
+      GH_SettingsServer.SettingsFolder = oldFolder
+      If Directory.Exists(folder) Then Directory.Delete(folder, True)
+    End Try
+  End Sub
+
+End Class
