@@ -161,7 +161,7 @@ namespace Commands
       Panels.RegisterPanel(Instance, typeof(EdgeAnalysisPanel), Localization.LocalizeString("Edge Analysis", 4237), null, ResourceIds.AnalyzeShowEdgesSvg);
       Panels.RegisterPanel(Instance, typeof(ThicknessAnalysisPanel), Localization.LocalizeString("Thickness Analysis", 4238), null, ResourceIds.SurfaceAnalysisThicknessAnalysisSvg);
       Panels.RegisterPanel(Instance, typeof(Commands.GlobalEdgeContinuity.GECPanel), Localization.LocalizeString("Global Edge Continuity", 2823), null, ResourceIds.Svg_GlobalEdgeContinuitySvg);
-      Panels.RegisterPanel(Instance, typeof(MacroEditorCommand.MacroEditorPanel), Localization.LocalizeString("Macro Editor", 634), null, ResourceIds.Tabs_TabMacroEditorSvg);
+      Panels.RegisterPanel(Instance, typeof(Commands.MacroEditorCommand.MacroEditorPanel), Localization.LocalizeString("Macro Editor", 634), null, ResourceIds.Tabs_TabMacroEditorSvg);
       Panels.RegisterPanel(Instance, typeof(SoftTransformPanel), Localization.LocalizeString("Soft Transform", 2988), null, ResourceIds.Svg_DragSettingsPanelSvg, PanelType.System);
       Panels.RegisterPanel(Instance, typeof(CalculatorPanel), Localization.LocalizeString("Calculator", 4213), null, ResourceIds.UtilitiesCalculatorSvg, PanelType.System);
       g_system_panels_registered = true;

@@ -84,10 +84,10 @@ Namespace Grasshopper
         Return Path.Combine(SettingsFolder, "VersionHistory.xml")
       End Get
     End Property
-    ''' <summary>Where the version history is downloaded from (setting "Folders.VersionHistoryUrl").</summary>
+    ''' <summary>Where the version history is downloaded from (setting "Folders.VersionHistoryUrl", this machine unless set).</summary>
     Public Shared ReadOnly Property VersionHistoryUrl As String
       Get
-        Return Instances.Settings.GetValue("Folders.VersionHistoryUrl", String.Empty)
+        Return Instances.Settings.GetValue("Folders.VersionHistoryUrl", "http://localhost/grasshopper/VersionHistory.xml")
       End Get
     End Property
     Public Shared ReadOnly Property DownloaderApplication As String

@@ -68,7 +68,11 @@ Namespace Grasshopper
 
     Public Shared ReadOnly Property ComponentServer As GH_ComponentServer
       Get
-        If m_componentServer Is Nothing Then m_componentServer = New GH_ComponentServer()
+        If m_componentServer Is Nothing Then
+          ' Set before the load, so objects created while loading find this server.
+          m_componentServer = New GH_ComponentServer()
+          m_componentServer.LoadExternalFiles(False)
+        End If
         Return m_componentServer
       End Get
     End Property
@@ -149,6 +153,13 @@ Namespace Grasshopper
 
     Public Shared Sub SetDocumentEditor(ByVal editor As GH_DocumentEditor)
       m_documentEditor = editor
+    End Sub
+
+    ''' <summary>Closes the editor window, so the session goes on without one.</summary>
+    Public Shared Sub RunHeadless()
+      If m_documentEditor Is Nothing Then Return
+      If Not m_documentEditor.IsDisposed Then m_documentEditor.CloseForReal()
+      m_documentEditor = Nothing
     End Sub
 
     ''' <summary>Hides the editor (while the user picks in the host views).</summary>

@@ -6,6 +6,7 @@ using System.Threading;
 using Rhino;
 using Rhino.Runtime.Code;
 using Rhino.Runtime.Code.Languages;
+using Rhino.Runtime.Code.Languages.Python;
 using Rhino.Runtime.Code.Languages.Roslyn;
 
 namespace RhinoCodePlatform.Rhino3D
@@ -49,6 +50,8 @@ namespace RhinoCodePlatform.Rhino3D
           CSharpLanguage.Register(RhinoCode.Languages);
         if (spec.Matches(VBLanguage.Identity))
           VBLanguage.Register(RhinoCode.Languages);
+        if (spec.Matches(LanguageSpec.Python3))
+          Python3Language.Register(RhinoCode.Languages);
       }
 
       if (!wait)
@@ -58,6 +61,7 @@ namespace RhinoCodePlatform.Rhino3D
         .Where(id => spec.Matches(id))
         .Select(id => RhinoCode.Languages.OfIdentity(id))
         .Where(l => l is not null)
+        .Concat(RhinoCode.Languages.OfType<Python3Language>().Where(l => spec.Matches(l.Id)))
         .ToArray();
       var watch = Stopwatch.StartNew();
       while (languages.Any(l => !l.Status.IsReady) && watch.Elapsed < TimeSpan.FromSeconds(30))

@@ -86,6 +86,8 @@ namespace IOComponents
       var chunk = new GH_LooseChunk("Parameter");
       param.Write(chunk);
       twin.Read(chunk);
+      // Whether a parameter is optional is kept by the component, not by the parameter's archive.
+      twin.Optional = param.Optional;
       twin.NewInstanceGuid();
       return twin;
     }

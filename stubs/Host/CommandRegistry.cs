@@ -182,6 +182,8 @@ namespace Host
       Rhino.RhinoApp.QueueItems(items.Skip(1));
       if (string.Equals(name, "Exit", StringComparison.OrdinalIgnoreCase)) return false;
       RunCommand(name);
+      // A command that called RhinoApp.Exit ends the host.
+      if (Rhino.RhinoApp.ExitRequested) { Rhino.RhinoApp.ExitRequested = false; return false; }
       return true;
     }
 

@@ -95,6 +95,8 @@ internal static class UnsafeNativeMethods
 
   #region protocol handler
   /// <summary>Opens (verb "open") or imports (any other verb) a file downloaded for a protocol link, as the typed command would.</summary>
+  /// <summary>Tells the host a toolbar takes the focus while a pick waits: nothing is drawn, so nothing to move.</summary>
+  internal static void RHC_RhSetToolbarHasFocusInGet() { }
   internal static void RHC_RhOpenFileFromProtocolHandler(string verb, string filename)
   {
     if (string.IsNullOrEmpty(filename)) return;
@@ -333,6 +335,34 @@ internal static class UnsafeNativeMethods
     if (obj == null || doc.InstanceDefinitions.FindId(instanceDefinitionId) == null) return false;
     obj.m_geometry = new Rhino.Geometry.InstanceReferenceGeometry(instanceDefinitionId, obj.InstanceXform);
     return true;
+  }
+  #endregion
+
+  #region drag strength
+  static double s_drag_strength = 100.0, s_normal_drag_strength = 100.0;
+  static bool s_normal_drag_strength_enabled;
+  /// <summary>The drag strength in percent: with set true the value is stored first; the stored value is answered.</summary>
+  internal static double CRhDragStrength_DragStrength(bool set, double value) { if (set) s_drag_strength = value; return s_drag_strength; }
+  /// <summary>Whether dragging normal to the view has its own strength: set, then answered, as above.</summary>
+  internal static bool CRhDragStrength_NormalDragStrengthEnabled(bool set, bool value) { if (set) s_normal_drag_strength_enabled = value; return s_normal_drag_strength_enabled; }
+  /// <summary>The drag strength normal to the view in percent: set, then answered, as above.</summary>
+  internal static double CRhDragStrength_NormalDragStrength(bool set, double value) { if (set) s_normal_drag_strength = value; return s_normal_drag_strength; }
+  #endregion
+
+  #region document location (RDK)
+  /// <summary>
+  /// The location settings of a document's Location page: a handle to the document's sun, which
+  /// holds its north angle, latitude and longitude. Zero for an unknown document.
+  /// </summary>
+  internal static IntPtr RdkInitializeRhinoOptionsLocationBackEnd(uint docSerialNumber, int flags)
+  {
+    var doc = Rhino.RhinoDoc.FromRuntimeSerialNumber(docSerialNumber);
+    return doc == null ? IntPtr.Zero : GCHandle.ToIntPtr(GCHandle.Alloc(doc.RenderSettings.Sun));
+  }
+  /// <summary>The sun a location back end stands for; null for a zero handle.</summary>
+  internal static Rhino.Render.Sun RdkRhinoOptionsLocationBackEnd_Sun(IntPtr pLocationBackEnd)
+  {
+    return pLocationBackEnd == IntPtr.Zero ? null : GCHandle.FromIntPtr(pLocationBackEnd).Target as Rhino.Render.Sun;
   }
   #endregion
 

@@ -445,5 +445,21 @@ namespace Tests
         finally { Eto.Headless.HeadlessPlatform.Showing -= showing; }
       }
     }
+
+    [Fact]
+    public void ClearPerFaceColorsClearsEveryFaceOfTheBrep()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = s.Doc.Objects.AddBrep(Brep.CreateFromBox(new BoundingBox(new Point3d(0, 0, 0), new Point3d(1, 1, 1))));
+        var brep = ((BrepObject)s.Doc.Objects.FindId(id)).BrepGeometry;
+        brep.Faces[0].PerFaceColor = System.Drawing.Color.Red;
+        brep.Faces[3].PerFaceColor = System.Drawing.Color.Blue;
+        s.Run("TestClearPerFaceColors " + id);
+        brep = ((BrepObject)s.Doc.Objects.FindId(id)).BrepGeometry;
+        Assert.All(brep.Faces, f => Assert.True(f.PerFaceColor.IsEmpty));
+        Assert.Contains("Command TestClearPerFaceColors: Success", s.Text);
+      }
+    }
   }
 }

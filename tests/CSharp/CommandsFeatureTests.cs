@@ -20,7 +20,7 @@ namespace Tests
     {
       // As the plug-in registers it at load.
       if (!Panels.IsPanelRegistered(CalculatorPanel.PanelId))
-        Panels.RegisterPanel(null, typeof(CalculatorPanel), "Calculator", (System.Drawing.Icon)null, "", PanelType.System);
+        Panels.RegisterPanel(null, typeof(CalculatorPanel), "Calculator", (System.Reflection.Assembly)null, "", PanelType.System);
     }
 
     static void Press(Control panel, params string[] keys)
@@ -366,6 +366,141 @@ namespace Tests
           Assert.Contains("Command WindowLayout: Failure", s.Text);
         }
         finally { System.IO.Directory.Delete(folder, true); }
+      }
+    }
+
+    [Fact]
+    public void PointDeviationReportsTheDistancesOfPointsToABrep()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var loop = new Polyline(new[] { new Point3d(0, 0, 0), new Point3d(10, 0, 0), new Point3d(10, 10, 0), new Point3d(0, 10, 0), new Point3d(0, 0, 0) });
+        var brep = s.Doc.Objects.AddBrep(Brep.CreatePlanarBreps(loop.ToPolylineCurve(), 0.001)[0]);
+        var points = new[] { new Point3d(5, 5, 0.1), new Point3d(2, 2, 0.2), new Point3d(7, 3, 0.3), new Point3d(5, 5, 50) }.Select(p => s.Doc.Objects.AddPoint(p));
+        // The far point lies beyond the ignore distance and is not evaluated.
+        s.Run("-PointDeviation " + string.Join(" ", points) + " \"\" " + brep + " \"\" Deviations Ignore=5 \"\" \"\"");
+        Assert.Contains("Total points: 4", s.Text);
+        Assert.Contains("Evaluated points: 3", s.Text);
+        Assert.Contains("Average distance: 0.2", s.Text);
+        Assert.Contains("Standard deviation: 0.1", s.Text);
+        Assert.Contains("Maximum distance: 0.3", s.Text);
+        Assert.Contains("Minimum distance: 0.1", s.Text);
+        Assert.Contains("Command PointDeviation: Success", s.Text);
+      }
+    }
+
+    [Fact]
+    public void SaveWindowLayoutCommandStoresTheLayoutUnderTheTypedName()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var name = "Saved " + Guid.NewGuid().ToString("N");
+        s.Run("-SaveWindowLayoutCommand \"" + name + "\"");
+        var layout = Rhino.UI.Internal.TabPanels.WindowLayouts.FromName(name);
+        Assert.NotNull(layout);
+        // Saving again under the same name updates that layout rather than adding another.
+        s.Run("-SaveWindowLayoutCommand \"" + name + "\"");
+        Assert.Single(Rhino.UI.Internal.TabPanels.WindowLayouts.Items.Values, l => l.Name == name);
+        Assert.DoesNotContain("Command SaveWindowLayoutCommand: Failure", s.Text);
+      }
+    }
+
+    [Fact]
+    public void ToggleSidebarCommandsFlipTheSidebarOfTheirSide()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var sites = Rhino.UI.Internal.TabPanels.TabPanelDockSites.FromDocument(s.Doc);
+        var left = sites.FromControlBarDockLocation(Rhino.UI.Internal.TabPanels.IO.ControlBarDockLocation.left);
+        var right = sites.FromControlBarDockLocation(Rhino.UI.Internal.TabPanels.IO.ControlBarDockLocation.right);
+        s.Run("ToggleLeftSidebar");
+        Assert.True(left.AutoHide);
+        Assert.False(right.AutoHide);
+        s.Run("ToggleLeftSidebar");
+        Assert.False(left.AutoHide);
+      }
+    }
+
+    [Fact]
+    public void ToolbarSystemSettingsAreToggledAndReported()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        bool before = Rhino.UI.Internal.TabPanels.ToolbarSettings.UseNewWindowLayouts;
+        s.Run("TestNewWindowLayout");
+        Assert.Equal(!before, Rhino.UI.Internal.TabPanels.ToolbarSettings.UseNewWindowLayouts);
+        Assert.Contains(before ? "UseNewWindowLayouts is disabled" : "UseNewWindowLayouts is enabled", s.Text);
+        s.Run("TestNewWindowLayout");
+        Assert.Equal(before, Rhino.UI.Internal.TabPanels.ToolbarSettings.UseNewWindowLayouts);
+
+        string shown = null;
+        EventHandler<ShowingEventArgs> read = (sender, e) => shown = e.Text;
+        HeadlessPlatform.Showing += read;
+        try
+        {
+          Rhino.UI.Internal.TabPanels.ToolbarSettings.UseNewToolbars = false;
+          s.Run("TestWhichToolbars");
+          Assert.Equal("You are using the OLD system.", shown);
+          Rhino.UI.Internal.TabPanels.ToolbarSettings.UseNewToolbars = true;
+          s.Run("TestWhichToolbars");
+          Assert.Equal("You are using the NEW system.", shown);
+        }
+        finally { HeadlessPlatform.Showing -= read; }
+      }
+    }
+
+    [Fact]
+    public void ZebraDialogSendsItsPresetToTheDisplay()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        bool before = Rhino.ApplicationSettings.ZebraAnalysisSettings.UseIsoDrawEffectSettings;
+        s.Run("TestToggleZebra");
+        Assert.Equal(!before, Rhino.ApplicationSettings.ZebraAnalysisSettings.UseIsoDrawEffectSettings);
+        Assert.Contains(before ? "Using Old Zebra UI" : "Using New Zebra UI", s.Text);
+        s.Run("TestToggleZebra");
+
+        // On its first opening the dialog applies its preset through its view model and sliders,
+        // which hand the settings to the display.
+        s.Run("TestZebra2");
+        var settings = (Rhino.Display.IsoDrawEffect)typeof(RhinoDoc).Assembly.GetType("UnsafeNativeMethods")
+          .GetProperty("Zebra2Settings", System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.NonPublic).GetValue(null);
+        Assert.Equal(Rhino.Display.IsoDrawMode.Slanted, settings.DrawMode);
+        Assert.Equal(40, settings.Frequency);
+        Assert.Equal(0.5, settings.GapSize, 9);
+      }
+    }
+
+    [Fact]
+    public void NewTabPanelsAreSwitchedForTheNextStartAndTheHostCloses()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // The host ends after each of these commands (RunLine answers false).
+        Assert.False(s.Registry.RunLine("TestDisableNewTabPanels"));
+        Assert.False(Rhino.UI.Internal.TabPanels.TabPanelSettings.UseNewTabPanels);
+        Assert.False(s.Registry.RunLine("TestEnableNewTabPanels"));
+        Assert.True(Rhino.UI.Internal.TabPanels.TabPanelSettings.UseNewTabPanels);
+        // Other commands leave the host running.
+        Assert.True(s.Registry.RunLine("TestWhichToolbars"));
+      }
+    }
+
+    [Fact]
+    public void PopupToolbarAsksTheHostToOpenTheNamedToolbar()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        string name = null; uint sn = 0;
+        Rhino.Runtime.HostUtils.RegisterNamedCallback("Rhino.UI.Internal.NamedCallbacks.PopUpToolBar", (sender, e) =>
+        {
+          e.TryGetString("toolBarName", out name);
+          e.TryGetUnsignedInt("docSN", out sn);
+        });
+        s.Run("-PopupToolbar Main");
+        Assert.Equal("Main", name);
+        Assert.Equal(s.Doc.RuntimeSerialNumber, sn);
+        Assert.Contains("Command PopupToolbar: Success", s.Text);
       }
     }
   }

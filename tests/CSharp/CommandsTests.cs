@@ -200,5 +200,84 @@ namespace Tests
         Assert.Equal(3, polyline.Count);
       }
     }
+
+    [Fact]
+    public void ConvertTextFieldToTextReplacesTheFieldsItCanEvaluate()
+    {
+      using (var s = new Session())
+      {
+        var point = s.Doc.Objects.AddPoint(new Point3d(1, 2, 3), new ObjectAttributes { Name = "Corner" });
+        var text = TextEntity.Create("At %<ObjectName(\"" + point + "\")>% and %<Unknown()>%", Plane.WorldXY, s.Doc.DimStyles.Current, false, 0, 0);
+        var id = s.Doc.Objects.AddText(text);
+        s.Run("ConvertTextFieldToText " + id + " \"\"");
+        var converted = (TextEntity)s.Doc.Objects.FindId(id).Geometry;
+        Assert.Equal("At Corner and %<Unknown()>%", converted.PlainText);
+        Assert.Contains("1 annotation object converted.", s.Text);
+        Assert.Contains("1 text field could not be evaluated.", s.Text);
+      }
+    }
+
+    [Fact]
+    public void TriangulateNonPlanarQuadsSplitsOnlyTheTwistedQuadAlongItsShortDiagonal()
+    {
+      using (var s = new Session())
+      {
+        var mesh = new Mesh();
+        mesh.Vertices.Add(0, 0, 0); mesh.Vertices.Add(1, 0, 0); mesh.Vertices.Add(1, 1, 0); mesh.Vertices.Add(0, 1, 0);
+        mesh.Vertices.Add(2, 0, 0); mesh.Vertices.Add(2, 1, 0.5);
+        mesh.Faces.AddFace(0, 1, 2, 3);
+        mesh.Faces.AddFace(1, 4, 5, 2);
+        var id = s.Doc.Objects.AddMesh(mesh);
+        s.Run("-TriangulateNonPlanarQuads " + id + " \"\"");
+        var faces = ((Mesh)s.Doc.Objects.FindId(id).Geometry).Faces.ToArray();
+        Assert.Equal(3, faces.Length);
+        Assert.True(faces[0].IsQuad);
+        // Diagonal 1-5 is longer than 4-2, so the twisted quad is split along 4-2.
+        Assert.Equal(new[] { 1, 4, 2 }, new[] { faces[1].A, faces[1].B, faces[1].C });
+        Assert.Equal(new[] { 4, 5, 2 }, new[] { faces[2].A, faces[2].B, faces[2].C });
+        Assert.Contains("1 quads triangulated.", s.Text);
+      }
+    }
+
+    [Fact]
+    public void LinetypeWithShapesAddsALinetypeRepeatingTheCurveWithItsWidthAsGap()
+    {
+      using (var s = new Session())
+      {
+        var id = s.Doc.Objects.AddCircle(new Circle(new Point3d(1, 0, 0), 1));
+        s.Run("LinetypeWithShapes " + id + " \"\" Name Beads Spacing 3 \"\"");
+        var linetype = s.Doc.Linetypes[s.Doc.Linetypes.Find("Beads")];
+        Assert.True(linetype.HasShapes);
+        Assert.Equal(3.0, linetype.ShapeSpacing);
+        Assert.Equal(2.0, linetype.ShapeGap, 6);
+      }
+    }
+
+    [Fact]
+    public void JoinTextPutsTheSecondTextOnANewLineOfTheFirstAndDeletesBoth()
+    {
+      using (var s = new Session())
+      {
+        var first = s.Doc.Objects.AddText(TextEntity.Create("Hello ", Plane.WorldXY, s.Doc.DimStyles.Current, false, 0, 0));
+        var second = s.Doc.Objects.AddText(TextEntity.Create("World", new Plane(new Point3d(0, -2, 0), Vector3d.ZAxis), s.Doc.DimStyles.Current, false, 0, 0));
+        s.Run("JoinText " + first + " " + second + " \"\"");
+        var joined = (TextEntity)Assert.Single(s.Doc.Objects).Geometry;
+        Assert.Equal("Hello \nWorld", joined.PlainText);
+        Assert.Contains("Joined 2 text annotations into one.", s.Text);
+      }
+    }
+
+    [Fact]
+    public void DragStrengthKeepsTheTypedStrengthsForTheNextRun()
+    {
+      using (var s = new Session())
+      {
+        s.Run("-DragStrength DragStrength=25 NormalDragStrength=Yes NormalStrength=150 \"\"");
+        s.Run("-DragStrength \"\"");
+        var prompts = s.Text.Split('\n').Where(l => l.StartsWith("Choose drag strength option")).ToArray();
+        // 150 is out of range (0.1 to 100): it is refused and the strength stays.
+        Assert.Contains("DragStrength=25 NormalDragStrength=Yes NormalStrength=100 )", prompts.Last());
+      }
+    }
   }
 }

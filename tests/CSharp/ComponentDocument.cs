@@ -14,12 +14,9 @@ namespace Tests
   /// </summary>
   internal static class ComponentDocument
   {
-    static readonly bool s_loaded = Grasshopper.Instances.ComponentServer.LoadExternalFiles(false);
-
     /// <summary>Places the component with this id in the document (a new one when null).</summary>
     internal static IGH_Component Place(string id, GH_Document document = null)
     {
-      Assert.True(s_loaded);
       var component = Grasshopper.Instances.ComponentServer.EmitObject(new Guid(id)) as IGH_Component;
       Assert.NotNull(component);
       // The editor enables a document when it shows it; only an enabled document solves.
@@ -36,6 +33,8 @@ namespace Tests
       var data = param.GetType().GetProperty("PersistentData").GetValue(param);
       data.GetType().GetMethod("Clear").Invoke(data, null);
       param.GetType().GetMethod("SetPersistentData", new[] { typeof(object[]) }).Invoke(param, new object[] { values });
+      // As the editor does after a user edits stored data: the next solution recomputes from here.
+      component.Params.Input[input].ExpireSolution(false);
     }
 
     /// <summary>Places the component in a new document, sets its inputs and solves the document.</summary>

@@ -117,6 +117,19 @@ namespace Tests
     }
 
     [Fact]
+    public void PythonScriptRunsFromTheEditorWithItsOutput()
+    {
+      var path = Script("sum.py", "#! python 3\nprint(2 + 3)\n");
+      m_registry.RunLine("-ScriptEditor " + path);
+      var rce = RCE.Editors.Single();
+
+      Assert.True(rce.Execute("editor.runCode"));
+
+      Assert.Equal("5", rce.Console.Output.Trim());
+      Assert.Empty(rce.Console.Problems);
+    }
+
+    [Fact]
     public void FindAndReplaceWorksOnTheScriptText()
     {
       m_registry.RunLine("ScriptEditor");

@@ -25,7 +25,7 @@ Public Class GHImageStitcherTests
         File.WriteAllText(Path.Combine(tiles, "notes.txt"), "not a tile")
 
         Dim target As String = Path.Combine(root, "whole.png")
-        Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GHImageStitcher.exe")
+        Dim exe As String = Path.Combine(Path.GetDirectoryName(GetType(GHImageStitcherTests).Assembly.Location), "GHImageStitcher.exe")
         Dim info As New ProcessStartInfo("mono", """" & exe & """ """ & target & "|6|4|3|2|" & tiles & """")
         info.UseShellExecute = False
         info.RedirectStandardInput = True

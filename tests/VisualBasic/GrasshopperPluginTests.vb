@@ -9,18 +9,44 @@ Imports Grasshopper.Kernel.Types
 ''' </summary>
 Public Class GrasshopperPluginTests
 
+  ''' <summary>The host log of loading the plug-in, once per process like the host does it.</summary>
+  Private Shared ReadOnly PluginLog As New StringWriter()
+  Private Shared ReadOnly Registry As Host.CommandRegistry = LoadPlugin()
+  Private Shared Function LoadPlugin() As Host.CommandRegistry
+    Dim host As New Host.CommandRegistry()
+    host.LoadAssembly(GetType(GrasshopperPlugin.GrasshopperPlugin).Assembly, PluginLog)
+    Return host
+  End Function
+
+  <Fact>
+  Public Sub CommandOpensTheEditorWithCanvasRibbonAndMenus()
+    Assert.True(Registry.RunLine("Grasshopper"))
+    Dim editor As Grasshopper.GUI.GH_DocumentEditor = Grasshopper.Instances.DocumentEditor
+    Try
+      Assert.True(editor.Visible)
+      Assert.Same(editor, Grasshopper.Instances.ActiveCanvas.FindForm())
+      Dim ribbon As Grasshopper.GUI.Ribbon.GH_Ribbon = editor.Controls.OfType(Of Grasshopper.GUI.Ribbon.GH_Ribbon)().Single()
+      Assert.NotEmpty(ribbon.Tabs)
+      Dim menu As Windows.Forms.MenuStrip = editor.Controls.OfType(Of Windows.Forms.MenuStrip)().Single()
+      Dim names As String() = menu.Items.Cast(Of Windows.Forms.ToolStripItem)().Select(Function(item) item.Text).ToArray()
+      Assert.Equal(New String() {"File", "Edit", "View", "Display", "Solution", "Help"}, names.Take(6).ToArray())
+    Finally
+      Assert.True(Registry.RunLine("-Grasshopper Window Hide"))
+    End Try
+    Assert.False(editor.Visible)
+  End Sub
+
   <Fact>
   Public Sub ScriptedCommandOpensADocumentAndSwitchesTheSolver()
-    Dim registry As New Host.CommandRegistry()
-    Dim log As New StringWriter()
-    registry.LoadAssembly(GetType(GrasshopperPlugin.GrasshopperPlugin).Assembly, log)
-    Assert.Contains("GrasshopperPlugin.GrasshopperPlugin (GrasshopperPlugin): Success", log.ToString())
+    Dim registry As Host.CommandRegistry = GrasshopperPluginTests.Registry
+    Assert.Contains("GrasshopperPlugin.GrasshopperPlugin (GrasshopperPlugin): Success", PluginLog.ToString())
 
     Dim document As New GH_Document()
     Dim number As New Param_Number()
     number.PersistentData.Append(New GH_Number(4.25))
     document.AddObject(number, False)
     Dim file As String = Path.Combine(Path.GetTempPath(), "plugin_" & Guid.NewGuid().ToString("N") & ".gh")
+    Dim copy As String = Path.ChangeExtension(file, ".copy.gh")
     Assert.True(New GH_DocumentIO(document).Save(file))
     Try
       Assert.True(registry.RunLine("-Grasshopper Document Open " & file))
@@ -30,6 +56,10 @@ Public Class GrasshopperPluginTests
       Assert.Equal(file, canvas.Document.FilePath)
       Dim opened As Param_Number = DirectCast(canvas.Document.FindObject(number.InstanceGuid, True), Param_Number)
       Assert.Equal(4.25, opened.PersistentData.FirstItem.Value)
+
+      Assert.True(registry.RunLine("-Grasshopper Document SaveAs " & copy))
+      Assert.True(System.IO.File.Exists(copy))
+      Assert.Equal(copy, canvas.Document.FilePath)
 
       Assert.True(registry.RunLine("-Grasshopper Solver Disable"))
       Assert.False(GH_Document.EnableSolutions)
@@ -41,6 +71,7 @@ Public Class GrasshopperPluginTests
     Finally
       GH_Document.EnableSolutions = True
       If System.IO.File.Exists(file) Then System.IO.File.Delete(file)
+      If System.IO.File.Exists(copy) Then System.IO.File.Delete(copy)
     End Try
   End Sub
 End Class

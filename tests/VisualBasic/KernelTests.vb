@@ -95,7 +95,7 @@ Public Class KernelTests
     Assert.Equal(2, tree.PathCount)
   End Sub
 
-  <Fact(Skip:="Reading the file makes its objects through Instances.ComponentServer, which nothing in the program loads (its getter only creates it): extraction fails and GH_DocumentIO.Open then waits on a message box.")>
+  <Fact>
   Public Sub DocumentSavedAsGhOpensWithObjectsWiresAndValues()
     Dim document As GH_Document = NewDocument()
     Dim source As Param_Number = Numbers(document, 1.5, 2.5)
@@ -138,7 +138,7 @@ Public Class KernelTests
     Assert.Equal(1, document.UndoServer.RedoCount)
   End Sub
 
-  <Fact(Skip:="Under Mono Type.GUID is Guid.Empty for every type without a Guid attribute, so the GUID-keyed converters of GH_Convert (GH_TypeLib ids) take any value for a Double: ToDouble of text throws instead of parsing it.")>
+  <Fact>
   Public Sub WiresConvertTextAndReportWhatFails()
     Dim document As GH_Document = NewDocument()
     Dim text As New Param_String()

@@ -11,25 +11,10 @@ Namespace Grasshopper.GUI
   Partial Public Class GH_DocumentEditor
     Inherits Windows.Forms.Form
 
-    Public Delegate Sub EditorFoldStateChangedEventHandler(ByVal sender As GH_DocumentEditor, ByVal e As EventArgs)
-    ''' <summary>Raised when the editor folds up or opens again.</summary>
-    Public Event EditorFoldStateChanged As EditorFoldStateChangedEventHandler
-
-    ''' <summary>The canvas that shows the document being edited.</summary>
-    Friend WithEvents Canvas As Global.Grasshopper.GUI.Canvas.GH_Canvas
-    ''' <summary>The ribbon with the tabs of the loaded objects.</summary>
-    Friend WithEvents Ribbon As Global.Grasshopper.GUI.Ribbon.GH_Ribbon
-    Private ReadOnly m_shepard As GH_FormShepard
-    Private m_collapsed As Boolean
-    Private m_statusbar_message As GH_RuntimeMessage
-
     Public Sub New()
-      Text = "Grasshopper"
-      Canvas = New Global.Grasshopper.GUI.Canvas.GH_Canvas() With {.Dock = DockStyle.Fill}
-      Ribbon = New Global.Grasshopper.GUI.Ribbon.GH_Ribbon() With {.Dock = DockStyle.Top}
-      Controls.Add(Canvas)
-      Controls.Add(Ribbon)
+      InitializeComponent()
       m_shepard = New GH_FormShepard(Me)
+      m_statusbar_timer = New Timer()
     End Sub
 
     ''' <summary>Keeps the tool windows of the editor in place beside it.</summary>
@@ -80,10 +65,6 @@ Namespace Grasshopper.GUI
         Return m_statusbar_message
       End Get
     End Property
-    ''' <summary>Shows a message in the status bar; Nothing clears it.</summary>
-    Public Sub SetStatusBarEvent(ByVal [event] As GH_RuntimeMessage)
-      m_statusbar_message = [event]
-    End Sub
   End Class
 
 

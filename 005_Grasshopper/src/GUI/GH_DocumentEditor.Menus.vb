@@ -12,6 +12,7 @@ Namespace Grasshopper.GUI
 
 #Region "Window"
     Private Sub DocumentEditorLoad(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
+      Ribbon.PopulateRibbon()
       RestoreDialogPositionData()
     End Sub
     ''' <summary>

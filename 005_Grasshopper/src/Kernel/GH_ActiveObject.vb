@@ -21,6 +21,8 @@ Namespace Grasshopper.Kernel
         Protected m_RuntimeWarnings As New List(Of String)
         ''' <summary>List of ""Error"" RuntimeMessages after last solution</summary>
         Protected m_RuntimeErrors As New List(Of String)
+        ''' <summary>List of ""Remark"" RuntimeMessages after last solution</summary>
+        Protected m_RuntimeRemarks As New List(Of String)
         ''' <summary>Turn this on if you intend to have a mutable ""nickname"".</summary>
         Private m_mutable_nickname As Boolean = True
         ''' <summary>Represents the underlying "preview" flag.</summary>
@@ -125,6 +127,7 @@ Namespace Grasshopper.Kernel
         Public Overridable Sub ClearRuntimeMessages() Implements IGH_ActiveObject.ClearRuntimeMessages
             m_RuntimeWarnings.Clear()
             m_RuntimeErrors.Clear()
+            m_RuntimeRemarks.Clear()
             m_expirationTriggers = Nothing
         End Sub
         ''' <summary>Adds a new runtime message of a specified type.</summary>
@@ -141,6 +144,8 @@ Namespace Grasshopper.Kernel
                     ' Blank is not a storable level; it triggers an assertion and the message is
                     ' not kept. Levels outside these cases are also ignored.
                     ASSERT_Util.ASSERT(New Guid("{76E32846-2F2B-4cae-BFF0-5459FC43061A}"), "RuntimeMessageLevel.Blank is not a valid flag when adding messages")
+                Case GH_RuntimeMessageLevel.Remark
+                    Me.m_RuntimeRemarks.Add(Message)
                 Case GH_RuntimeMessageLevel.Warning
                     Me.m_RuntimeWarnings.Add(Message)
                 Case GH_RuntimeMessageLevel.Error
@@ -160,6 +165,8 @@ Namespace Grasshopper.Kernel
                     Return m_RuntimeErrors.AsReadOnly()
                 Case GH_RuntimeMessageLevel.Warning
                     Return m_RuntimeWarnings.AsReadOnly()
+                Case GH_RuntimeMessageLevel.Remark
+                    Return m_RuntimeRemarks.AsReadOnly()
                 Case Else
                     Return New List(Of String)().AsReadOnly()
             End Select

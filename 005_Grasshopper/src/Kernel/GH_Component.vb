@@ -36,6 +36,12 @@ Namespace Grasshopper.Kernel
             NewInstanceGuid(System.Guid.Empty)
             PostConstructor()
             NewInstanceGuid()
+            AddHandler CentralSettings.CanvasFullNamesChanged, AddressOf CanvasFullNamesChanged
+        End Sub
+        ''' <summary>
+        ''' Runs when the canvas switches between showing full names and nicknames.
+        ''' </summary>
+        Protected Overridable Sub CanvasFullNamesChanged()
         End Sub
 #End Region
 

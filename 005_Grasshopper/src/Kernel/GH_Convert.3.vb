@@ -100,7 +100,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToInterval_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.Interval) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
       If (id = GH_TypeLib.id_rc_interval) Then rc = CType(data, Rhino.Geometry.Interval) : Return True
       If (id = GH_TypeLib.id_gh_interval) Then rc = CType(data, GH_Interval).Value : Return True
 
@@ -109,7 +109,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToInterval_Secondary(ByVal data As Object, ByRef rc As Interval) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
       Dim v As Double
 
       ' Types are matched by exact Type.GUID, so these checks catch only the listed curve classes.
@@ -271,7 +271,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToUVInterval_Primary(ByVal data As Object, ByRef rc As Grasshopper.Kernel.Types.UVInterval) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
       If (id = GH_TypeLib.id_gh_uvinterval) Then rc = CType(data, Grasshopper.Kernel.Types.UVInterval) : Return True
       If (id = GH_TypeLib.id_gh_interval2D) Then rc = CType(data, GH_Interval2D).Value : Return True
 
@@ -282,7 +282,7 @@ Namespace Grasshopper.Kernel
 #Region "Matrix"
     Public Shared Function ToMatrix_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.Matrix) As Boolean
       If (data Is Nothing) Then Return False
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       If (id = GH_TypeLib.id_rc_matrix) Then
         rc = CType(data, Rhino.Geometry.Matrix)
@@ -290,7 +290,7 @@ Namespace Grasshopper.Kernel
       End If
 
       ' The wrapper GUID is read from the type itself rather than from GH_TypeLib.
-      If (id = GetType(GH_Matrix).GUID) Then
+      If (id = GetTypeId(GetType(GH_Matrix))) Then
         rc = CType(data, GH_Matrix).Value
         Return True
       End If
@@ -303,7 +303,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToBox_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.Box) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       If (id = GH_TypeLib.id_rc_box) Then
         rc = CType(data, Rhino.Geometry.Box)
@@ -323,7 +323,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToPoint3d_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.Point3d) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       If (id = GH_TypeLib.id_rc_point3d) Then
         rc = CType(data, Rhino.Geometry.Point3d)
@@ -343,7 +343,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToVector3d_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.Vector3d) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       If (id = GH_TypeLib.id_rc_vector3d) Then
         rc = CType(data, Rhino.Geometry.Vector3d)
@@ -363,7 +363,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToPlane_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.Plane) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       If (id = GH_TypeLib.id_rc_plane) Then
         rc = CType(data, Rhino.Geometry.Plane)
@@ -385,7 +385,7 @@ Namespace Grasshopper.Kernel
       If (data Is Nothing) Then Return False
 
       ' A BoundingBox has no wrapper check, so only the raw struct converts.
-      If (data.GetType.GUID = GH_TypeLib.id_rc_boundingbox) Then
+      If (GetTypeId(data.GetType()) = GH_TypeLib.id_rc_boundingbox) Then
         rc = CType(data, Rhino.Geometry.BoundingBox)
         Return True
       End If
@@ -398,7 +398,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToCircle_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.Circle) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       If (id = GH_TypeLib.id_rc_circle) Then
         rc = CType(data, Rhino.Geometry.Circle)
@@ -418,7 +418,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToLine_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.Line) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       If (id = GH_TypeLib.id_rc_line) Then
         rc = CType(data, Rhino.Geometry.Line)
@@ -439,7 +439,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToRectangle3d_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.Rectangle3d) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       If (id = GH_TypeLib.id_rc_rectangle) Then
         rc = CType(data, Rhino.Geometry.Rectangle3d)
@@ -459,7 +459,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToArc_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.Arc) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       If (id = GH_TypeLib.id_rc_arc) Then
         rc = CType(data, Rhino.Geometry.Arc)
@@ -483,7 +483,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToCurve_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.Curve) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       If (id = GH_TypeLib.id_rc_curve) Then rc = CType(data, Rhino.Geometry.Curve) : Return True
       If (id = GH_TypeLib.id_rc_arccurve) Then rc = CType(data, ArcCurve) : Return True
@@ -508,7 +508,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToSurface_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.Surface) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       ' Exact GUID checks for the known surface classes. Other Surface subclasses are caught by
       ' the TypeOf check at the end.
@@ -556,7 +556,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToBrep_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.Brep) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       If (id = GH_TypeLib.id_rc_brep) Then
         rc = CType(data, Rhino.Geometry.Brep)
@@ -589,7 +589,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToSubD_Primary(ByVal data As Object, ByRef rc As Rhino.Geometry.SubD) As Boolean
       If (data Is Nothing) Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       If (id = GH_TypeLib.id_rc_subd) Then
         rc = CType(data, Rhino.Geometry.SubD)

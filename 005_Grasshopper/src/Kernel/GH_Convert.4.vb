@@ -27,7 +27,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToUVInterval_Secondary(data As Object, ByRef rc As Types.UVInterval) As Boolean
       If (data Is Nothing) Then Return False
       Dim t As System.Type = data.GetType
-      Dim g As Guid = t.GUID
+      Dim g As Guid = GetTypeId(t)
       Dim itv As Interval = Nothing
 
 
@@ -119,7 +119,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToMatrix_Secondary(data As Object, ByRef rc As Matrix) As Boolean
       If (data Is Nothing) Then Return False
       Dim t As System.Type = data.GetType
-      Dim g As Guid = t.GUID
+      Dim g As Guid = GetTypeId(t)
 
       If (g = GH_TypeLib.id_bool) Then
         rc = New Matrix(1, 1)
@@ -281,7 +281,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToVector3d_Secondary(data As Object, ByRef rc As Vector3d) As Boolean
       If (data Is Nothing) Then Return False
       Dim t As System.Type = data.GetType
-      Dim g As Guid = t.GUID
+      Dim g As Guid = GetTypeId(t)
 
       If (g = GH_TypeLib.id_rc_point3d) Then
         Dim p As Point3d = CType(data, Point3d)
@@ -397,7 +397,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToPlane_Secondary(data As Object, ByRef rc As Plane) As Boolean
       If (data Is Nothing) Then Return False
       Dim t As System.Type = data.GetType
-      Dim g As Guid = t.GUID
+      Dim g As Guid = GetTypeId(t)
 
       If (g = GH_TypeLib.id_rc_point3d) Then
         Dim p As Point3d = CType(data, Point3d)

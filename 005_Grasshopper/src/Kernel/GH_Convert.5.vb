@@ -19,7 +19,7 @@ Namespace Grasshopper.Kernel
     ''' </summary>
     Public Shared Function ToRectangle3d_Secondary(data As Object, ByRef rc As Rectangle3d) As Boolean
       If data Is Nothing Then Return False
-      Select Case data.GetType().GUID
+      Select Case GetTypeId(data.GetType())
 
 #Region "Default Types"
         Case GH_TypeLib.id_rectangle
@@ -122,7 +122,7 @@ Namespace Grasshopper.Kernel
 
     Public Shared Function ToArc_Secondary(data As Object, ByRef rc As Arc) As Boolean
       If data Is Nothing Then Return False
-      Select Case data.GetType().GUID
+      Select Case GetTypeId(data.GetType())
 
 #Region "Geometry"
         Case GH_TypeLib.id_rc_circle
@@ -158,7 +158,7 @@ Namespace Grasshopper.Kernel
 
     Public Shared Function ToCurve_Secondary(data As Object, ByRef rc As Curve) As Boolean
       If data Is Nothing Then Return False
-      Select Case data.GetType().GUID
+      Select Case GetTypeId(data.GetType())
 
 #Region "Geometry"
         Case GH_TypeLib.id_rc_line
@@ -354,7 +354,7 @@ Namespace Grasshopper.Kernel
 
     Public Shared Function ToSurface_Secondary(data As Object, ByRef rc As Surface) As Boolean
       If data Is Nothing Then Return False
-      Dim typeId = data.GetType().GUID
+      Dim typeId = GetTypeId(data.GetType())
       Select Case typeId
 
 #Region "Geometry"
@@ -441,7 +441,7 @@ Namespace Grasshopper.Kernel
     ''' </summary>
     Public Shared Function ToBrep_Secondary(data As Object, ByRef rc As Brep) As Boolean
       If data Is Nothing Then Return False
-      Dim typeId As Guid = data.GetType().GUID
+      Dim typeId As Guid = GetTypeId(data.GetType())
 
       Select Case typeId
         Case GH_TypeLib.id_rc_surface,

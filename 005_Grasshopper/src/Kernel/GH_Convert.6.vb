@@ -22,10 +22,10 @@ Namespace Grasshopper.Kernel
 
       ' Dispatch is on the exact runtime type GUID, so a subclass of a listed type matches no Case
       ' and ends in False.
-      Select Case data.GetType.GUID
+      Select Case GetTypeId(data.GetType())
         Case GH_TypeLib.id_guid, GH_TypeLib.id_gh_guid
           Dim id As Guid
-          If data.GetType.GUID = GH_TypeLib.id_guid Then
+          If GetTypeId(data.GetType()) = GH_TypeLib.id_guid Then
             id = CType(data, Guid)
           Else
             id = CType(data, GH_Guid).Value
@@ -91,7 +91,7 @@ Namespace Grasshopper.Kernel
         Return False
       End If
 
-      Select Case data.GetType.GUID
+      Select Case GetTypeId(data.GetType())
 
         Case GH_TypeLib.id_gh_surface
           ' The Face of the surface goon is used, not Value, as the source for the SubD fit.
@@ -123,7 +123,7 @@ Namespace Grasshopper.Kernel
 
         Case GH_TypeLib.id_guid, GH_TypeLib.id_gh_guid
           Dim id As Guid
-          If data.GetType.GUID = GH_TypeLib.id_guid Then
+          If GetTypeId(data.GetType()) = GH_TypeLib.id_guid Then
             id = CType(data, Guid)
           Else
             id = CType(data, GH_Guid).Value
@@ -168,7 +168,7 @@ Namespace Grasshopper.Kernel
         Return False
       End If
 
-      Select Case data.GetType.GUID
+      Select Case GetTypeId(data.GetType())
         Case GH_TypeLib.id_rc_boundingbox
           Dim bbox As BoundingBox = CType(data, BoundingBox)
           rc = (New GH_Box(bbox)).Mesh()
@@ -221,7 +221,7 @@ Namespace Grasshopper.Kernel
 
         Case GH_TypeLib.id_guid, GH_TypeLib.id_gh_guid
           Dim id As Guid
-          If data.GetType.GUID = GH_TypeLib.id_guid Then
+          If GetTypeId(data.GetType()) = GH_TypeLib.id_guid Then
             id = CType(data, Guid)
           Else
             id = CType(data, GH_Guid).Value
@@ -516,7 +516,7 @@ Namespace Grasshopper.Kernel
       End If
 
       ' Only a raw Plane is handled here. A GH_Plane or any other type returns False.
-      Select Case data.GetType.GUID
+      Select Case GetTypeId(data.GetType())
         Case GH_TypeLib.id_rc_plane
           Dim temp As Plane = CType(data, Plane)
 

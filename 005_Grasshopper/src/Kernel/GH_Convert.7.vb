@@ -385,7 +385,7 @@ Namespace Grasshopper.Kernel
       If data Is Nothing Then Return False
 
       'Compare on GUID
-      Select Case data.GetType().GUID
+      Select Case GetTypeId(data.GetType())
         Case GH_TypeLib.id_rc_point3f
           Dim p As Point3f = CType(data, Point3f)
           x = p.X

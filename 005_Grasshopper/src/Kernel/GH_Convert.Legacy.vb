@@ -29,7 +29,7 @@ Namespace Grasshopper.Kernel
 
       ' Types are matched by exact GUID, so a subclass of Mesh or GH_Mesh is not recognised and
       ' the call returns False.
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       If (id = id_rc_mesh) Then
         If (target Is Nothing) Then
@@ -57,7 +57,7 @@ Namespace Grasshopper.Kernel
     Public Shared Function ToGHMeshFace_Primary(data As Object, ByRef target As GH_MeshFace) As Boolean
       If data Is Nothing Then Return False
 
-      Dim id As Guid = data.GetType.GUID
+      Dim id As Guid = GetTypeId(data.GetType())
 
       If (id = id_rc_meshface) Then
         If (target Is Nothing) Then
@@ -126,7 +126,7 @@ Namespace Grasshopper.Kernel
           target.Value = TryCast(data, Rhino.Geometry.Hatch)
           ' A document-controlled hatch takes its pattern from the active document's table by
           ' PatternIndex; with no active document the null-conditional sets Pattern to Nothing.
-          If target.Value.IsDocumentControlled Then target.Pattern = ActiveRhinoDoc?.HatchPatterns.Item(target.Value.PatternIndex)
+          If target.Value.IsDocumentControlled Then target.Pattern = Instances.ActiveRhinoDoc?.HatchPatterns.Item(target.Value.PatternIndex)
         End If
         Return True
       End If
@@ -238,27 +238,27 @@ Namespace Grasshopper.Kernel
       ' The TypeOf test keeps each kind's converter from being called on data of another kind, and
       ' AndAlso skips the call entirely when it fails.
       If (TypeOf data Is LinearDimension OrElse TypeOf data Is GH_LinearDimension) AndAlso GH_Convert.ToGHLinearDimension_Primary(data, dimension) Then
-        target = DirectCast(dimension, GooType)
+        target = DirectCast(CObj(dimension), GooType)
         Return True
       End If
       Dim dimension2 As GH_RadialDimension = TryCast(target, GH_RadialDimension)
       If (TypeOf data Is RadialDimension OrElse TypeOf data Is GH_RadialDimension) AndAlso GH_Convert.ToGHRadialDimension_Primary(data, dimension2) Then
-        target = DirectCast(dimension2, GooType)
+        target = DirectCast(CObj(dimension2), GooType)
         Return True
       End If
       Dim dimension3 As GH_AngularDimension = TryCast(target, GH_AngularDimension)
       If (TypeOf data Is AngularDimension OrElse TypeOf data Is GH_AngularDimension) AndAlso GH_Convert.ToGHAngularDimension_Primary(data, dimension3) Then
-        target = DirectCast(dimension3, GooType)
+        target = DirectCast(CObj(dimension3), GooType)
         Return True
       End If
       Dim dimension4 As GH_OrdinateDimension = TryCast(target, GH_OrdinateDimension)
       If (TypeOf data Is OrdinateDimension OrElse TypeOf data Is GH_OrdinateDimension) AndAlso GH_Convert.ToGHOrdinateDimension_Primary(data, dimension4) Then
-        target = DirectCast(dimension4, GooType)
+        target = DirectCast(CObj(dimension4), GooType)
         Return True
       End If
       Dim dimension5 As GH_Centermark = TryCast(target, GH_Centermark)
       If (TypeOf data Is Centermark OrElse TypeOf data Is GH_Centermark) AndAlso GH_Convert.ToGHCentermark_Primary(data, dimension5) Then
-        target = DirectCast(dimension5, GooType)
+        target = DirectCast(CObj(dimension5), GooType)
         Return True
       End If
       Return False
@@ -411,7 +411,7 @@ Namespace Grasshopper.Kernel
           target.Value = TryCast(data, Rhino.Geometry.InstanceReferenceGeometry)
           ' The definition is looked up by ParentIdefId in the active document; with no active
           ' document the null-conditional yields Nothing.
-          If target.Value.IsDocumentControlled Then target.InstanceDefinition = ActiveRhinoDoc?.InstanceDefinitions.FindId(target.Value.ParentIdefId)
+          If target.Value.IsDocumentControlled Then target.InstanceDefinition = Instances.ActiveRhinoDoc?.InstanceDefinitions.FindId(target.Value.ParentIdefId)
         End If
         Return True
       End If
@@ -429,6 +429,70 @@ Namespace Grasshopper.Kernel
         Return True
       End If
 
+      Return False
+    End Function
+#End If
+#If MODEL_CONTENT Then
+    Public Shared Function ToGHHatch_Secondary(data As Object, ByRef target As GH_Hatch) As Boolean
+      Dim value As Hatch = Nothing
+      If Not ToHatch_Secondary(data, value) Then Return False
+      If target Is Nothing Then target = New GH_Hatch(value) Else target.Value = value
+      Return True
+    End Function
+    Public Shared Function ToGHTextDot_Secondary(data As Object, ByRef target As GH_TextDot) As Boolean
+      Dim value As TextDot = Nothing
+      If Not ToTextDot_Secondary(data, value) Then Return False
+      If target Is Nothing Then target = New GH_TextDot(value) Else target.Value = value
+      Return True
+    End Function
+    Public Shared Function ToGHTextEntity_Secondary(data As Object, ByRef target As GH_TextEntity) As Boolean
+      Dim value As TextEntity = Nothing
+      If Not ToTextEntity_Secondary(data, value) Then Return False
+      If target Is Nothing Then target = New GH_TextEntity(value) Else target.Value = value
+      Return True
+    End Function
+    Public Shared Function ToGHLeader_Secondary(data As Object, ByRef target As GH_Leader) As Boolean
+      Dim value As Leader = Nothing
+      If Not ToLeader_Secondary(data, value) Then Return False
+      If target Is Nothing Then target = New GH_Leader(value) Else target.Value = value
+      Return True
+    End Function
+    Public Shared Function ToGHClippingPlane_Secondary(data As Object, ByRef target As GH_ClippingPlane) As Boolean
+      Dim value As ClippingPlaneSurface = Nothing
+      If Not ToClippingPlane_Secondary(data, value) Then Return False
+      If target Is Nothing Then target = New GH_ClippingPlane(value) Else target.Value = value
+      Return True
+    End Function
+    ' Dimensions, centre marks and block instances have no lenient form: only direct matches convert.
+    ''' <summary>
+    ''' A dimension of the kind referencing the active document's object of that id, with its geometry
+    ''' loaded; fails for a missing object or an object of another kind.
+    ''' </summary>
+    Friend Shared Function ToGHDimension_Secondary(Of GooType As GH_Dimension, RhinoObjectType As DimensionObject)(id As Guid, <Out> ByRef target As GooType) As Boolean
+      Dim doc As RhinoDoc = Instances.ActiveRhinoDoc
+      If doc Is Nothing OrElse id = Guid.Empty Then Return False
+      If Not TypeOf doc.Objects.FindId(id) Is RhinoObjectType Then Return False
+      Dim goo As GooType = DirectCast(Activator.CreateInstance(GetType(GooType), id), GooType)
+      If Not goo.LoadGeometry(doc) Then Return False
+      target = goo
+      Return True
+    End Function
+    Public Shared Function ToGHLinearDimension_Secondary(data As Object, ByRef target As GH_LinearDimension) As Boolean
+      Return False
+    End Function
+    Public Shared Function ToGHRadialDimension_Secondary(data As Object, ByRef target As GH_RadialDimension) As Boolean
+      Return False
+    End Function
+    Public Shared Function ToGHAngularDimension_Secondary(data As Object, ByRef target As GH_AngularDimension) As Boolean
+      Return False
+    End Function
+    Public Shared Function ToGHOrdinateDimension_Secondary(data As Object, ByRef target As GH_OrdinateDimension) As Boolean
+      Return False
+    End Function
+    Public Shared Function ToGHCentermark_Secondary(data As Object, ByRef target As GH_Centermark) As Boolean
+      Return False
+    End Function
+    Public Shared Function ToGHInstanceReference_Secondary(data As Object, ByRef target As GH_InstanceReference) As Boolean
       Return False
     End Function
 #End If

@@ -217,6 +217,26 @@ Namespace Grasshopper.Kernel
       End Select
       Return False
     End Function
+    Public Shared Function ToGHTextEntity(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_TextEntity) As Boolean
+      Select Case conversion_level
+        Case GH_Conversion.Primary : Return ToGHTextEntity_Primary(data, target)
+        Case GH_Conversion.Secondary : Return ToGHTextEntity_Secondary(data, target)
+        Case GH_Conversion.Both
+          If (ToGHTextEntity_Primary(data, target)) Then Return True
+          Return ToGHTextEntity_Secondary(data, target)
+        Case Else : Return False
+      End Select
+    End Function
+    Public Shared Function ToGHHatch(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Hatch) As Boolean
+      Select Case conversion_level
+        Case GH_Conversion.Primary : Return ToGHHatch_Primary(data, target)
+        Case GH_Conversion.Secondary : Return ToGHHatch_Secondary(data, target)
+        Case GH_Conversion.Both
+          If (ToGHHatch_Primary(data, target)) Then Return True
+          Return ToGHHatch_Secondary(data, target)
+        Case Else : Return False
+      End Select
+    End Function
     Public Shared Function ToGHInstanceReference(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_InstanceReference) As Boolean
       Select Case conversion_level
         Case GH_Conversion.Primary : Return ToGHInstanceReference_Primary(data, target)
@@ -261,7 +281,7 @@ Namespace Grasshopper.Kernel
     ''' </summary>
     Public Shared Function ToBoolean_Primary(ByVal data As Object, ByRef destination As Boolean) As Boolean
       If (data Is Nothing) Then Return False
-      Dim tid As Guid = data.GetType.GUID
+      Dim tid As Guid = GetTypeId(data.GetType())
 
       If (tid = GH_TypeLib.id_bool) Then
         'base type.
@@ -279,7 +299,7 @@ Namespace Grasshopper.Kernel
     End Function
     Public Shared Function ToInt32_Primary(ByVal data As Object, ByRef destination As Int32) As Boolean
       If (data Is Nothing) Then Return False
-      Dim tid As Guid = data.GetType().GUID
+      Dim tid As Guid = GetTypeId(data.GetType())
 
       If (tid = GH_TypeLib.id_int32) Then
         'Integer.
@@ -298,7 +318,7 @@ Namespace Grasshopper.Kernel
     End Function
     Public Shared Function ToDouble_Primary(ByVal data As Object, ByRef destination As Double) As Boolean
       If (data Is Nothing) Then Return False
-      Dim tid As Guid = data.GetType.GUID
+      Dim tid As Guid = GetTypeId(data.GetType())
 
       If (tid = GH_TypeLib.id_double) Then
         'Double.
@@ -316,7 +336,7 @@ Namespace Grasshopper.Kernel
     End Function
     Public Shared Function ToComplex_Primary(ByVal data As Object, ByRef destination As Complex) As Boolean
       If (data Is Nothing) Then Return False
-      Dim tid As Guid = data.GetType.GUID
+      Dim tid As Guid = GetTypeId(data.GetType())
 
       If (tid = GH_TypeLib.id_gh_complex) Then
         'Grasshopper Complex.
@@ -334,7 +354,7 @@ Namespace Grasshopper.Kernel
     End Function
     Public Shared Function ToDate_Primary(ByVal data As Object, ByRef destination As Date) As Boolean
       If (data Is Nothing) Then Return False
-      Dim tid As Guid = data.GetType.GUID
+      Dim tid As Guid = GetTypeId(data.GetType())
 
       If (tid = GH_TypeLib.id_time) Then
         'Basic date.
@@ -352,7 +372,7 @@ Namespace Grasshopper.Kernel
     End Function
     Public Shared Function ToGUID_Primary(ByVal data As Object, ByRef destination As Guid) As Boolean
       If (data Is Nothing) Then Return False
-      Dim tid As Guid = data.GetType.GUID
+      Dim tid As Guid = GetTypeId(data.GetType())
 
       If (tid = GH_TypeLib.id_guid) Then
         'Basic GUID.
@@ -379,7 +399,7 @@ Namespace Grasshopper.Kernel
     End Function
     Public Shared Function ToColor_Primary(ByVal data As Object, ByRef destination As Color) As Boolean
       If (data Is Nothing) Then Return False
-      Dim tid As Guid = data.GetType.GUID
+      Dim tid As Guid = GetTypeId(data.GetType())
 
       If (tid = GH_TypeLib.id_color) Then
         'System color.
@@ -397,16 +417,16 @@ Namespace Grasshopper.Kernel
     End Function
     Public Shared Function ToCulture_Primary(ByVal data As Object, ByRef destination As Globalization.CultureInfo) As Boolean
       If (data Is Nothing) Then Return False
-      Dim tid As Guid = data.GetType.GUID
+      Dim tid As Guid = GetTypeId(data.GetType())
 
       ' The type GUIDs here are computed inline rather than taken from GH_TypeLib.
-      If (tid = GetType(Globalization.CultureInfo).GUID) Then
+      If (tid = GetTypeId(GetType(Globalization.CultureInfo))) Then
         'System culture container.
         destination = CType(data, Globalization.CultureInfo)
         Return True
       End If
 
-      If (tid = GetType(GH_Culture).GUID) Then
+      If (tid = GetTypeId(GetType(GH_Culture))) Then
         'Grasshopper culture container.
         destination = CType(data, GH_Culture).Value
         Return True
@@ -416,7 +436,7 @@ Namespace Grasshopper.Kernel
     End Function
     Public Shared Function ToString_Primary(ByVal data As Object, ByRef destination As String) As Boolean
       If (data Is Nothing) Then Return False
-      Dim tid As Guid = data.GetType.GUID
+      Dim tid As Guid = GetTypeId(data.GetType())
 
       If (tid = GH_TypeLib.id_string) Then
         'Basic String.
@@ -696,8 +716,22 @@ Namespace Grasshopper.Kernel
     End Function
 
     ''' <summary>
+    ''' The geometry an object reference points at (the referenced piece when it names one), or
+    ''' Nothing for a missing reference.
+    ''' </summary>
+    Public Shared Function ObjRefToGeometry(ByVal objref As Rhino.DocObjects.ObjRef) As GeometryBase
+      If objref Is Nothing Then Return Nothing
+      Return objref.Geometry()
+    End Function
+
+    ''' <summary>
     ''' Geometry held in goo, a document object or plain geometry, as a GeometryBase.
     ''' </summary>
+    Public Shared Function ToGeometryBase(ByVal data As Object) As GeometryBase
+      Dim geometry As GeometryBase = Nothing
+      If ToGeometryBase(data, geometry) Then Return geometry
+      Return Nothing
+    End Function
     Public Shared Function ToGeometryBase(ByVal data As Object, ByRef geometry As GeometryBase) As Boolean
       If data Is Nothing Then Return False
       If TypeOf data Is IGH_Goo Then data = DirectCast(data, IGH_Goo).ScriptVariable()
@@ -800,9 +834,16 @@ Namespace Grasshopper.Kernel
       Return True
     End Function
     Public Shared Function ToGHBox(ByVal data As Object, ByVal conversion_level As GH_Conversion, ByRef target As GH_Box) As Boolean
-      If conversion_level = GH_Conversion.Secondary Then Return False
       Dim value As Box
-      If Not ToBox_Primary(data, value) Then Return False
+      Dim bbox As BoundingBox
+      If conversion_level <> GH_Conversion.Secondary AndAlso ToBox_Primary(data, value) Then
+        ' A box as it is.
+      ElseIf conversion_level <> GH_Conversion.Primary AndAlso ToBoundingBox_Primary(data, bbox) Then
+        ' A bounding box becomes the world-aligned box it spans.
+        value = New Box(bbox)
+      Else
+        Return False
+      End If
       If target Is Nothing Then target = New GH_Box(value) Else target.Value = value
       Return True
     End Function

@@ -569,6 +569,31 @@ Namespace Grasshopper.Kernel
     Public Function RunningAsCommand() As Rhino.Commands.Command
       Return m_in_command
     End Function
+
+    Private m_force_preview As Boolean
+    ''' <summary>
+    ''' Keeps the previews of this document on while no editor shows it (players, remote panel).
+    ''' </summary>
+    Public Sub ForcePreview(ByVal force As Boolean)
+      m_force_preview = force
+    End Sub
+    Public Function ForcePreviewEnabled() As Boolean
+      Return m_force_preview
+    End Function
+
+    ''' <summary>
+    ''' Lets the user pick the preview colours of this document.
+    ''' </summary>
+    Public Sub ShowPreviewSettings()
+      Using dlg As New GUI.GH_DocumentPreviewSettings()
+        dlg.NormalColour = PreviewColour
+        dlg.SelectedColour = PreviewColourSelected
+        If dlg.ShowDialog(Instances.DocumentEditor) <> DialogResult.OK Then Return
+        PreviewColour = dlg.NormalColour
+        PreviewColourSelected = dlg.SelectedColour
+      End Using
+      RedrawPreviews(False)
+    End Sub
 #End Region
 
 #Region "context"

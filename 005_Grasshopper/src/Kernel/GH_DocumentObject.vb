@@ -586,6 +586,14 @@ Namespace Grasshopper.Kernel
                 Return m_icon_locked
             End Get
         End Property
+        ''' <summary>
+        ''' Drops the icons made from the icon of the type, so they are made again from the icon
+        ''' the object shows now.
+        ''' </summary>
+        Public Sub DestroyIconCache()
+            m_icon_locked = Nothing
+            m_icon_locked_source = Nothing
+        End Sub
 
         Public Property IconDisplayMode() As GH_IconDisplayMode Implements IGH_DocumentObject.IconDisplayMode
             Get

@@ -63,11 +63,18 @@ Namespace Grasshopper.Kernel
     ''' </summary>
     Public Function AddDocument(ByVal filePath As String, ByVal makeActive As Boolean) As GH_Document
       Dim index As Integer = IndexOf(filePath)
-      If index >= 0 Then Return m_documents(index)
-      Dim io As New GH_DocumentIO()
-      If Not io.Open(filePath) Then Return Nothing
-      AddDocument(io.Document)
-      Return io.Document
+      Dim doc As GH_Document
+      If index >= 0 Then
+        doc = m_documents(index)
+      Else
+        Dim io As New GH_DocumentIO()
+        If Not io.Open(filePath) Then Return Nothing
+        AddDocument(io.Document)
+        doc = io.Document
+      End If
+      ' The active canvas shows the document when asked to.
+      If makeActive AndAlso Instances.ActiveCanvas IsNot Nothing Then Instances.ActiveCanvas.Document = doc
+      Return doc
     End Function
 
     Public Sub RemoveDocument(ByVal doc As GH_Document)

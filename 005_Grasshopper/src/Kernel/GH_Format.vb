@@ -201,7 +201,7 @@ Namespace Grasshopper.Kernel
       If (obj Is Nothing) Then Return False
 
       Dim type As Type = obj.GetType()
-      Select Case type.GUID
+      Select Case GetTypeId(type)
         Case GH_TypeLib.id_string
           Return False
         Case GH_TypeLib.id_rc_matrix

@@ -218,13 +218,13 @@ Namespace Grasshopper.Kernel
         End Property
         Public Overridable ReadOnly Property Kind() As GH_ParamKind Implements IGH_Param.Kind
             Get
-                ' A resolved kind is cached in m_kind, but unknown is never cached. It is worked
-                ' out again on each call until attributes and an owner make it resolvable.
+                ' An input or output kind is cached in m_kind; unknown and floating are not, as a
+                ' param made floating is linked to its component when the component registers it.
                 If Not m_kind = GH_ParamKind.unknown Then Return m_kind
-                If Me.Attributes Is Nothing Then Return GH_ParamKind.unknown
+                If m_Attributes Is Nothing Then Return GH_ParamKind.unknown
                 ' Floating attributes, and the own top-level attributes of special params (panels,
                 ' recorders...), need no owner lookup.
-                If TypeOf Me.Attributes Is GH_FloatingParamAttributes OrElse (Not TypeOf Me.Attributes Is GH_LinkedParamAttributes AndAlso Me.Attributes.IsTopLevel) Then m_kind = GH_ParamKind.floating : Return m_kind
+                If TypeOf Me.Attributes Is GH_FloatingParamAttributes OrElse (Not TypeOf Me.Attributes Is GH_LinkedParamAttributes AndAlso Me.Attributes.IsTopLevel) Then Return GH_ParamKind.floating
                 If TypeOf Me.Attributes Is GH_LinkedParamAttributes Then
                     If Me.Attributes.IsTopLevel Then ASSERT_Util.ASSERT(New Guid("{77D9DD8A-B1E4-413f-94E2-E5E4BF30F485}"), "Attributes are both linked and top-level at the same time.") : Return GH_ParamKind.unknown
                     Dim toplevelObject As IGH_Attributes = Me.Attributes.GetTopLevel
@@ -749,7 +749,7 @@ Namespace Grasshopper.Kernel
         ''' </summary>
         Protected Sub LoadVolatileReferencedData()
             For Each item As IGH_Goo In m_data.AllData(True)
-                item.LoadReferencedData()
+                TryCast(item, IGH_ReferencedData)?.LoadReferencedData()
             Next
         End Sub
 

@@ -43,29 +43,29 @@ Namespace Grasshopper.Kernel
     ''' and throw. That failure surfaces as a TypeInitializationException on first use of any member
     ''' of the module.
     ''' </summary>
-    Public id_bool As Guid       = t_bool.GUID
-    Public id_byte As Guid       = t_byte.GUID
-    Public id_int16 As Guid      = t_int16.GUID
-    Public id_int32 As Guid      = t_int32.GUID
-    Public id_int64 As Guid      = t_int64.GUID
-    Public id_uint16 As Guid     = t_uint16.GUID
-    Public id_uint32 As Guid     = t_uint32.GUID
-    Public id_uint64 As Guid     = t_uint64.GUID
-    Public id_time As Guid       = t_time.GUID
-    Public id_single As Guid     = t_single.GUID
-    Public id_double As Guid     = t_double.GUID
-    Public id_decimal As Guid    = t_decimal.GUID
-    Public id_guid As Guid       = t_guid.GUID
-    Public id_char As Guid       = t_char.GUID
-    Public id_string As Guid     = t_string.GUID
-    Public id_color As Guid      = t_color.GUID
-    Public id_size As Guid       = t_size.GUID
-    Public id_sizef As Guid      = t_sizef.GUID
-    Public id_point As Guid      = t_point.GUID
-    Public id_pointf As Guid     = t_pointf.GUID
-    Public id_rectangle As Guid  = t_rectangle.GUID
-    Public id_rectanglef As Guid = t_rectanglef.GUID
-    Public id_object As Guid     = t_object.GUID
+    Public id_bool As Guid       = GetTypeId(t_bool)
+    Public id_byte As Guid       = GetTypeId(t_byte)
+    Public id_int16 As Guid      = GetTypeId(t_int16)
+    Public id_int32 As Guid      = GetTypeId(t_int32)
+    Public id_int64 As Guid      = GetTypeId(t_int64)
+    Public id_uint16 As Guid     = GetTypeId(t_uint16)
+    Public id_uint32 As Guid     = GetTypeId(t_uint32)
+    Public id_uint64 As Guid     = GetTypeId(t_uint64)
+    Public id_time As Guid       = GetTypeId(t_time)
+    Public id_single As Guid     = GetTypeId(t_single)
+    Public id_double As Guid     = GetTypeId(t_double)
+    Public id_decimal As Guid    = GetTypeId(t_decimal)
+    Public id_guid As Guid       = GetTypeId(t_guid)
+    Public id_char As Guid       = GetTypeId(t_char)
+    Public id_string As Guid     = GetTypeId(t_string)
+    Public id_color As Guid      = GetTypeId(t_color)
+    Public id_size As Guid       = GetTypeId(t_size)
+    Public id_sizef As Guid      = GetTypeId(t_sizef)
+    Public id_point As Guid      = GetTypeId(t_point)
+    Public id_pointf As Guid     = GetTypeId(t_pointf)
+    Public id_rectangle As Guid  = GetTypeId(t_rectangle)
+    Public id_rectanglef As Guid = GetTypeId(t_rectanglef)
+    Public id_object As Guid     = GetTypeId(t_object)
 #End Region
 
 #Region "Grasshopper"
@@ -138,59 +138,59 @@ Namespace Grasshopper.Kernel
     ''' <summary>
     ''' Same ordering rule as the standard ids: each line must sit below the t_gh_ field it reads.
     ''' </summary>
-    Public id_gh_goo As Guid               = t_gh_goo.GUID
-    Public id_gh_objwrapper As Guid        = t_gh_objwrapper.GUID
-    Public id_gh_bool As Guid              = t_gh_bool.GUID
-    Public id_gh_int As Guid               = t_gh_int.GUID
-    Public id_gh_number As Guid            = t_gh_number.GUID
-    Public id_gh_complex As Guid           = t_gh_complex.GUID
-    Public id_gh_complexnumber As Guid     = t_gh_complexnumber.GUID
-    Public id_gh_guid As Guid              = t_gh_guid.GUID
-    Public id_gh_matrix As Guid            = t_gh_matrix.GUID
-    Public id_gh_transform As Guid         = t_gh_transform.GUID
-    Public id_gh_string As Guid            = t_gh_string.GUID
-    Public id_gh_colour As Guid            = t_gh_colour.GUID
-    Public id_gh_time As Guid              = t_gh_time.GUID
-    Public id_gh_path As Guid              = t_gh_path.GUID
-    Public id_gh_structpath As Guid        = t_gh_structpath.GUID
-    Public id_gh_material As Guid          = t_gh_material.GUID
-    Public id_gh_interval2D As Guid        = t_gh_interval2D.GUID
-    Public id_gh_uvinterval As Guid        = t_gh_uvinterval.GUID
-    Public id_gh_interval As Guid          = t_gh_interval.GUID
-    Public id_gh_vector As Guid            = t_gh_vector.GUID
-    Public id_gh_point As Guid             = t_gh_point.GUID
-    Public id_gh_plane As Guid             = t_gh_plane.GUID
-    Public id_gh_arc As Guid               = t_gh_arc.GUID
-    Public id_gh_line As Guid              = t_gh_line.GUID
-    Public id_gh_curve As Guid             = t_gh_curve.GUID
-    Public id_gh_circle As Guid            = t_gh_circle.GUID
-    Public id_gh_rectangle As Guid         = t_gh_rectangle.GUID
-    Public id_gh_box As Guid               = t_gh_box.GUID
-    Public id_gh_brep As Guid              = t_gh_brep.GUID
-    Public id_gh_subd As Guid              = t_gh_subd.GUID
-    Public id_gh_surface As Guid           = t_gh_surface.GUID
-    Public id_gh_extrusion As Guid         = t_gh_extrusion.GUID
-    Public id_gh_mesh As Guid              = t_gh_mesh.GUID
-    Public id_gh_meshface As Guid          = t_gh_meshface.GUID
-    Public id_gh_pointcloud As Guid        = t_gh_pointcloud.GUID
+    Public id_gh_goo As Guid               = GetTypeId(t_gh_goo)
+    Public id_gh_objwrapper As Guid        = GetTypeId(t_gh_objwrapper)
+    Public id_gh_bool As Guid              = GetTypeId(t_gh_bool)
+    Public id_gh_int As Guid               = GetTypeId(t_gh_int)
+    Public id_gh_number As Guid            = GetTypeId(t_gh_number)
+    Public id_gh_complex As Guid           = GetTypeId(t_gh_complex)
+    Public id_gh_complexnumber As Guid     = GetTypeId(t_gh_complexnumber)
+    Public id_gh_guid As Guid              = GetTypeId(t_gh_guid)
+    Public id_gh_matrix As Guid            = GetTypeId(t_gh_matrix)
+    Public id_gh_transform As Guid         = GetTypeId(t_gh_transform)
+    Public id_gh_string As Guid            = GetTypeId(t_gh_string)
+    Public id_gh_colour As Guid            = GetTypeId(t_gh_colour)
+    Public id_gh_time As Guid              = GetTypeId(t_gh_time)
+    Public id_gh_path As Guid              = GetTypeId(t_gh_path)
+    Public id_gh_structpath As Guid        = GetTypeId(t_gh_structpath)
+    Public id_gh_material As Guid          = GetTypeId(t_gh_material)
+    Public id_gh_interval2D As Guid        = GetTypeId(t_gh_interval2D)
+    Public id_gh_uvinterval As Guid        = GetTypeId(t_gh_uvinterval)
+    Public id_gh_interval As Guid          = GetTypeId(t_gh_interval)
+    Public id_gh_vector As Guid            = GetTypeId(t_gh_vector)
+    Public id_gh_point As Guid             = GetTypeId(t_gh_point)
+    Public id_gh_plane As Guid             = GetTypeId(t_gh_plane)
+    Public id_gh_arc As Guid               = GetTypeId(t_gh_arc)
+    Public id_gh_line As Guid              = GetTypeId(t_gh_line)
+    Public id_gh_curve As Guid             = GetTypeId(t_gh_curve)
+    Public id_gh_circle As Guid            = GetTypeId(t_gh_circle)
+    Public id_gh_rectangle As Guid         = GetTypeId(t_gh_rectangle)
+    Public id_gh_box As Guid               = GetTypeId(t_gh_box)
+    Public id_gh_brep As Guid              = GetTypeId(t_gh_brep)
+    Public id_gh_subd As Guid              = GetTypeId(t_gh_subd)
+    Public id_gh_surface As Guid           = GetTypeId(t_gh_surface)
+    Public id_gh_extrusion As Guid         = GetTypeId(t_gh_extrusion)
+    Public id_gh_mesh As Guid              = GetTypeId(t_gh_mesh)
+    Public id_gh_meshface As Guid          = GetTypeId(t_gh_meshface)
+    Public id_gh_pointcloud As Guid        = GetTypeId(t_gh_pointcloud)
 #If MODEL_CONTENT Then
-    Public id_gh_hatch As Guid             = t_gh_hatch.GUID
-    Public id_gh_clippingplane As Guid     = t_gh_clippingplane.GUID
-    Public id_gh_textentity As Guid        = t_gh_textentity.GUID
-    Public id_gh_textdot As Guid           = t_gh_textdot.GUID
-    Public id_gh_leader As Guid            = t_gh_leader.GUID
-    Public id_gh_dimension As Guid         = t_gh_dimension.GUID
-    Public id_gh_lineardimension As Guid   = t_gh_lineardimension.GUID
-    Public id_gh_ordinatedimension As Guid = t_gh_ordinatedimension.GUID
-    Public id_gh_radialdimension As Guid   = t_gh_radialdimension.GUID
-    Public id_gh_angulardimension As Guid  = t_gh_angulardimension.GUID
-    Public id_gh_centermark As Guid        = t_gh_centermark.GUID
-    Public id_gh_instancereference As Guid = t_gh_instancereference.GUID
-    Public id_gh_detailview As Guid        = t_gh_detailview.GUID
+    Public id_gh_hatch As Guid             = GetTypeId(t_gh_hatch)
+    Public id_gh_clippingplane As Guid     = GetTypeId(t_gh_clippingplane)
+    Public id_gh_textentity As Guid        = GetTypeId(t_gh_textentity)
+    Public id_gh_textdot As Guid           = GetTypeId(t_gh_textdot)
+    Public id_gh_leader As Guid            = GetTypeId(t_gh_leader)
+    Public id_gh_dimension As Guid         = GetTypeId(t_gh_dimension)
+    Public id_gh_lineardimension As Guid   = GetTypeId(t_gh_lineardimension)
+    Public id_gh_ordinatedimension As Guid = GetTypeId(t_gh_ordinatedimension)
+    Public id_gh_radialdimension As Guid   = GetTypeId(t_gh_radialdimension)
+    Public id_gh_angulardimension As Guid  = GetTypeId(t_gh_angulardimension)
+    Public id_gh_centermark As Guid        = GetTypeId(t_gh_centermark)
+    Public id_gh_instancereference As Guid = GetTypeId(t_gh_instancereference)
+    Public id_gh_detailview As Guid        = GetTypeId(t_gh_detailview)
 #End If
-    Public id_gh_light As Guid             = t_gh_light.GUID
+    Public id_gh_light As Guid             = GetTypeId(t_gh_light)
 #If MODEL_CONTENT Then
-    Public id_gh_modelobject As Guid       = t_gh_modelobject.GUID
+    Public id_gh_modelobject As Guid       = GetTypeId(t_gh_modelobject)
 #End If
 #End Region
 
@@ -288,65 +288,76 @@ Namespace Grasshopper.Kernel
     ''' The id block need not follow the order of the t_ block. Each line depends only on its own t_
     ''' field, which is already set because the whole t_ block comes first.
     ''' </summary>
-    Public id_rc_plane As Guid               = t_rc_plane.GUID
-    Public id_rc_point3d As Guid             = t_rc_point3d.GUID
-    Public id_rc_point3f As Guid             = t_rc_point3f.GUID
-    Public id_rc_vector3d As Guid            = t_rc_vector3d.GUID
-    Public id_rc_vector3f As Guid            = t_rc_vector3f.GUID
-    Public id_rc_transform As Guid           = t_rc_transform.GUID
-    Public id_rc_interval As Guid            = t_rc_interval.GUID
-    Public id_rc_matrix As Guid              = t_rc_matrix.GUID
-    Public id_rc_line As Guid                = t_rc_line.GUID
-    Public id_rc_rectangle As Guid           = t_rc_rectangle.GUID
-    Public id_rc_arc As Guid                 = t_rc_arc.GUID
-    Public id_rc_circle As Guid              = t_rc_circle.GUID
-    Public id_rc_ellipse As Guid             = t_rc_ellipse.GUID
-    Public id_rc_polyline As Guid            = t_rc_polyline.GUID
-    Public id_rc_box As Guid                 = t_rc_box.GUID
-    Public id_rc_boundingbox As Guid         = t_rc_boundingbox.GUID
-    Public id_rc_sphere As Guid              = t_rc_sphere.GUID
-    Public id_rc_cone As Guid                = t_rc_cone.GUID
-    Public id_rc_cylinder As Guid            = t_rc_cylinder.GUID
-    Public id_rc_torus As Guid               = t_rc_torus.GUID
+    Public id_rc_plane As Guid               = GetTypeId(t_rc_plane)
+    Public id_rc_point3d As Guid             = GetTypeId(t_rc_point3d)
+    Public id_rc_point3f As Guid             = GetTypeId(t_rc_point3f)
+    Public id_rc_vector3d As Guid            = GetTypeId(t_rc_vector3d)
+    Public id_rc_vector3f As Guid            = GetTypeId(t_rc_vector3f)
+    Public id_rc_transform As Guid           = GetTypeId(t_rc_transform)
+    Public id_rc_interval As Guid            = GetTypeId(t_rc_interval)
+    Public id_rc_matrix As Guid              = GetTypeId(t_rc_matrix)
+    Public id_rc_line As Guid                = GetTypeId(t_rc_line)
+    Public id_rc_rectangle As Guid           = GetTypeId(t_rc_rectangle)
+    Public id_rc_arc As Guid                 = GetTypeId(t_rc_arc)
+    Public id_rc_circle As Guid              = GetTypeId(t_rc_circle)
+    Public id_rc_ellipse As Guid             = GetTypeId(t_rc_ellipse)
+    Public id_rc_polyline As Guid            = GetTypeId(t_rc_polyline)
+    Public id_rc_box As Guid                 = GetTypeId(t_rc_box)
+    Public id_rc_boundingbox As Guid         = GetTypeId(t_rc_boundingbox)
+    Public id_rc_sphere As Guid              = GetTypeId(t_rc_sphere)
+    Public id_rc_cone As Guid                = GetTypeId(t_rc_cone)
+    Public id_rc_cylinder As Guid            = GetTypeId(t_rc_cylinder)
+    Public id_rc_torus As Guid               = GetTypeId(t_rc_torus)
 
-    Public id_rc_curve As Guid               = t_rc_curve.GUID
-    Public id_rc_linecurve As Guid           = t_rc_linecurve.GUID
-    Public id_rc_polylinecurve As Guid       = t_rc_polylinecurve.GUID
-    Public id_rc_arccurve As Guid            = t_rc_arccurve.GUID
-    Public id_rc_nurbscurve As Guid          = t_rc_nurbscurve.GUID
-    Public id_rc_polycurve As Guid           = t_rc_polycurve.GUID
+    Public id_rc_curve As Guid               = GetTypeId(t_rc_curve)
+    Public id_rc_linecurve As Guid           = GetTypeId(t_rc_linecurve)
+    Public id_rc_polylinecurve As Guid       = GetTypeId(t_rc_polylinecurve)
+    Public id_rc_arccurve As Guid            = GetTypeId(t_rc_arccurve)
+    Public id_rc_nurbscurve As Guid          = GetTypeId(t_rc_nurbscurve)
+    Public id_rc_polycurve As Guid           = GetTypeId(t_rc_polycurve)
 
-    Public id_rc_surface As Guid             = t_rc_surface.GUID
-    Public id_rc_sumsurface As Guid          = t_rc_sumsurface.GUID
-    Public id_rc_revsurface As Guid          = t_rc_revsurface.GUID
-    Public id_rc_nurbssurface As Guid        = t_rc_nurbssurface.GUID
-    Public id_rc_planesurface As Guid        = t_rc_planesurface.GUID
+    Public id_rc_surface As Guid             = GetTypeId(t_rc_surface)
+    Public id_rc_sumsurface As Guid          = GetTypeId(t_rc_sumsurface)
+    Public id_rc_revsurface As Guid          = GetTypeId(t_rc_revsurface)
+    Public id_rc_nurbssurface As Guid        = GetTypeId(t_rc_nurbssurface)
+    Public id_rc_planesurface As Guid        = GetTypeId(t_rc_planesurface)
 
-    Public id_rc_extrusion As Guid           = t_rc_extrusion.GUID
-    Public id_rc_brep As Guid                = t_rc_brep.GUID
-    Public id_rc_brepface As Guid            = t_rc_brepface.GUID
-    Public id_rc_brepedge As Guid            = t_rc_brepedge.GUID
-    Public id_rc_subd As Guid                = t_rc_subd.GUID
-    Public id_rc_mesh As Guid                = t_rc_mesh.GUID
-    Public id_rc_meshface As Guid            = t_rc_meshface.GUID
-    Public id_rc_point As Guid               = t_rc_point.GUID
-    Public id_rc_pointcloud As Guid          = t_rc_pointcloud.GUID
-    Public id_rc_hatch As Guid               = t_rc_hatch.GUID
-    Public id_rc_textentity As Guid          = t_rc_textentity.GUID
-    Public id_rc_textdot As Guid             = t_rc_textdot.GUID
-    Public id_rc_leader As Guid              = t_rc_leader.GUID
-    Public id_rc_dimension As Guid           = t_rc_dimension.GUID
-    Public id_rc_lineardimension As Guid     = t_rc_lineardimension.GUID
-    Public id_rc_ordinatedimension As Guid   = t_rc_ordinatedimension.GUID
-    Public id_rc_radialdimension As Guid     = t_rc_radialdimension.GUID
-    Public id_rc_angulardimension As Guid    = t_rc_angulardimension.GUID
-    Public id_rc_centermark As Guid          = t_rc_centermark.GUID
-    Public id_rc_instancereference As Guid   = t_rc_instancereference.GUID
-    Public id_rc_light As Guid               = t_rc_light.GUID
-    Public id_rc_clippingplane As Guid       = t_rc_clippingplane.GUID
-    Public id_rc_detailview As Guid          = t_rc_detailview.GUID
+    Public id_rc_extrusion As Guid           = GetTypeId(t_rc_extrusion)
+    Public id_rc_brep As Guid                = GetTypeId(t_rc_brep)
+    Public id_rc_brepface As Guid            = GetTypeId(t_rc_brepface)
+    Public id_rc_brepedge As Guid            = GetTypeId(t_rc_brepedge)
+    Public id_rc_subd As Guid                = GetTypeId(t_rc_subd)
+    Public id_rc_mesh As Guid                = GetTypeId(t_rc_mesh)
+    Public id_rc_meshface As Guid            = GetTypeId(t_rc_meshface)
+    Public id_rc_point As Guid               = GetTypeId(t_rc_point)
+    Public id_rc_pointcloud As Guid          = GetTypeId(t_rc_pointcloud)
+    Public id_rc_hatch As Guid               = GetTypeId(t_rc_hatch)
+    Public id_rc_textentity As Guid          = GetTypeId(t_rc_textentity)
+    Public id_rc_textdot As Guid             = GetTypeId(t_rc_textdot)
+    Public id_rc_leader As Guid              = GetTypeId(t_rc_leader)
+    Public id_rc_dimension As Guid           = GetTypeId(t_rc_dimension)
+    Public id_rc_lineardimension As Guid     = GetTypeId(t_rc_lineardimension)
+    Public id_rc_ordinatedimension As Guid   = GetTypeId(t_rc_ordinatedimension)
+    Public id_rc_radialdimension As Guid     = GetTypeId(t_rc_radialdimension)
+    Public id_rc_angulardimension As Guid    = GetTypeId(t_rc_angulardimension)
+    Public id_rc_centermark As Guid          = GetTypeId(t_rc_centermark)
+    Public id_rc_instancereference As Guid   = GetTypeId(t_rc_instancereference)
+    Public id_rc_light As Guid               = GetTypeId(t_rc_light)
+    Public id_rc_clippingplane As Guid       = GetTypeId(t_rc_clippingplane)
+    Public id_rc_detailview As Guid          = GetTypeId(t_rc_detailview)
 #End Region
 
+    ''' <summary>
+    ''' The id of a type. Where the runtime gives Type.GUID only from a GuidAttribute (and an empty
+    ''' id for every other type), the id is made from the type's assembly-qualified name.
+    ''' </summary>
+    Public Function GetTypeId(ByVal t As Type) As Guid
+      Dim id As Guid = t.GUID
+      If id <> Guid.Empty Then Return id
+      Using md5 As Security.Cryptography.MD5 = Security.Cryptography.MD5.Create()
+        Return New Guid(md5.ComputeHash(Text.Encoding.UTF8.GetBytes(t.AssemblyQualifiedName)))
+      End Using
+    End Function
 
   End Module
 End Namespace

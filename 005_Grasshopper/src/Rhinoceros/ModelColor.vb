@@ -57,7 +57,7 @@ Namespace Grasshopper.Rhinoceros
     End Operator
 
     Public Shared Widening Operator CType(color As ModelColor) As Color
-      Return Color.FromArgb(color.ToArgb())
+      Return System.Drawing.Color.FromArgb(color.ToArgb())
     End Operator
 
     Public Overrides Function GetHashCode() As Integer

@@ -17,6 +17,11 @@ Namespace Grasshopper.Rhinoceros
       Me.ContentId = contentId
     End Sub
 
+    ''' <summary>An id with no container: it is looked up in whichever document is asked.</summary>
+    Public Sub New(contentId As Guid)
+      Me.New(0UI, contentId)
+    End Sub
+
     Public Sub New(containerId As UInteger, contentId As Guid)
       Me.ContainerId = containerId
       Me.ContentId = contentId
@@ -41,6 +46,14 @@ Namespace Grasshopper.Rhinoceros
     Public Overrides Function Equals(obj As Object) As Boolean
       Return TypeOf obj Is ModelContentId AndAlso Equals(DirectCast(obj, ModelContentId))
     End Function
+
+    Public Shared Operator =(left As ModelContentId, right As ModelContentId) As Boolean
+      Return left.Equals(right)
+    End Operator
+
+    Public Shared Operator <>(left As ModelContentId, right As ModelContentId) As Boolean
+      Return Not left.Equals(right)
+    End Operator
 
     Public Overrides Function GetHashCode() As Integer
       Return ContainerId.GetHashCode() Xor ContentId.GetHashCode()

@@ -611,6 +611,14 @@ Namespace Grasshopper.Rhinoceros
 
       Return MyBase.CastTo(target)
     End Function
+    ''' <summary>
+    ''' A unit system by its name, in any case ("millimeters", "Feet"); numbers are not names.
+    ''' </summary>
+    Private Shared Function TryParse(text As String, ByRef result As UnitSystem) As Boolean
+      If String.IsNullOrWhiteSpace(text) OrElse Char.IsDigit(text.Trim()(0)) OrElse text.Trim().StartsWith("-") Then Return False
+      Return [Enum].TryParse(text.Trim(), True, result) AndAlso [Enum].IsDefined(GetType(UnitSystem), result)
+    End Function
+
     Public Shared Function Cast(source As Object) As ModelUnitSystem
       ' A wrapped ModelUnitSystem unwraps to its Value structure, which the Value? test below then
       ' matches.

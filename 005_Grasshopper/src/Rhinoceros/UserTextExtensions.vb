@@ -15,6 +15,7 @@ Namespace Grasshopper.Rhinoceros
     ''' through here so that ToExternalValue can reverse it.
     ''' </summary>
     <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)> _
+    <System.Runtime.CompilerServices.Extension>
     Friend Function ToInternalValue(value As String) As String
       value = value?.Trim()
       Return If(String.IsNullOrEmpty(value), CommonObject.EmptyUserString, value)

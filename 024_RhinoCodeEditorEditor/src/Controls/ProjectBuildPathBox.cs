@@ -2,6 +2,7 @@ using System;
 using Eto.Drawing;
 using Eto.Forms;
 using Rhino.Runtime.Code;
+using Rhino.Runtime.Code.Projects;
 using Rhino.Runtime.Code.Storage;
 using Rhino.UI;
 using RhinoCodeEditor.Themes;

@@ -1,5 +1,6 @@
 using Eto.Forms;
 using Rhino.Runtime.Code.Platform;
+using Rhino.Runtime.Code.Projects;
 using Rhino.UI;
 
 namespace RhinoCodeEditor.Editor.Controls;

@@ -372,7 +372,9 @@ public sealed class RCE
     ActiveOptions.ShowConsole = true;
     ActiveState.CurrentState = EditorState.RunningCode;
 
+    // .NET languages write to the console, others (Python) to the run's output stream.
     var output = new StringWriter();
+    var outputStream = new MemoryStream();
     var stdout = System.Console.Out;
     var stderr = System.Console.Error;
     var diagnostics = new List<Diagnostic>();
@@ -380,7 +382,7 @@ public sealed class RCE
     {
       System.Console.SetOut(output);
       System.Console.SetError(output);
-      code.Run(new RunContext("editor"));
+      code.Run(new RunContext("editor") { OutputStream = outputStream });
     }
     catch (CompileException ex)
     {
@@ -411,7 +413,7 @@ public sealed class RCE
       ActiveState.CurrentState = EditorState.Ready;
     }
 
-    Console.Write(output.ToString());
+    Console.Write(output.ToString() + System.Text.Encoding.UTF8.GetString(outputStream.ToArray()));
     code.Diagnostics.Set(diagnostics);
     Console.SetProblems(diagnostics);
     foreach (var diagnostic in diagnostics)

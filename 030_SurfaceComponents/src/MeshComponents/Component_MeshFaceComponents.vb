@@ -18,7 +18,7 @@ Namespace SurfaceComponents.MeshComponents
         End Sub
 
         Protected Overrides Sub RegisterInputParams(ByVal pManager As GH_InputParamManager)
-            pManager.AddMeshFaceParameter("Face", "F", "Base mesh face", GH_ParamAccess.list)
+            pManager.AddMeshFaceParameter("Face", "F", "Base mesh face", GH_ParamAccess.item)
         End Sub
 
         Protected Overrides Sub RegisterOutputParams(ByVal pManager As GH_OutputParamManager)

@@ -127,7 +127,7 @@ namespace IOComponents.ContentViewers
 
       // The texture brush is scaled by 1/1.5, so each tile of the 20x20 checker bitmap is drawn at
       // about 13 px.
-      Bitmap bitmap = Grasshopper.My.Resources.Res_GUI.Alpha_Background_20x20;
+      Bitmap bitmap = My.Resources.Res_GUI.Alpha_Background_20x20;
       // At full alpha the shared resource bitmap is used as is; below that, a faded copy is made
       // by scaling only its alpha channel.
       if (alpha < 255)
@@ -261,12 +261,12 @@ namespace IOComponents.ContentViewers
         {
           attributes.SetColorMatrix(new ColorMatrix { Matrix33 = alpha / 255.0f });
           graphics.DrawImage(
-            image: Grasshopper.My.Resources.Res_SignalIcons.Warning_40x40,
+            image: My.Resources.Res_SignalIcons.Warning_40x40,
             destRect: warning,
             srcX: 0,
             srcY: 0,
-            srcWidth: Grasshopper.My.Resources.Res_SignalIcons.Warning_40x40.Width,
-            srcHeight: Grasshopper.My.Resources.Res_SignalIcons.Warning_40x40.Height,
+            srcWidth: My.Resources.Res_SignalIcons.Warning_40x40.Width,
+            srcHeight: My.Resources.Res_SignalIcons.Warning_40x40.Height,
             srcUnit: GraphicsUnit.Pixel,
             imageAttr: attributes);
         }

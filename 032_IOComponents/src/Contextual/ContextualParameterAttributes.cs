@@ -92,7 +92,7 @@ namespace IOComponents.Contextual
 			{
 				// Box selection needs the whole node inside the box; crossing selection also
 				// accepts any overlap with the hook outline.
-				case GH_PickBox.Box:
+				case GH_PickBox.Window:
 					return box.Contains(Bounds);
 				case GH_PickBox.Crossing:
 					if (box.Contains(Bounds) == true)

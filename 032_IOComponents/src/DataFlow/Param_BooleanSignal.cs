@@ -247,7 +247,7 @@ namespace IOComponents.DataFlow
 
       Menu_RemoveItems(menu, "Principal", "Simplify", "Graft", "Flatten", "Reverse");
 
-      var menuExp = Menu_AppendItem(menu, "Expression", null, Grasshopper.My.Resources.Res_ContextMenu.Modifier_Expression_16x16);
+      var menuExp = Menu_AppendItem(menu, "Expression", null, My.Resources.Res_ContextMenu.Modifier_Expression_16x16);
       Menu_MoveItem(menuExp, "Invert");
       Menu_AppendItem(menuExp.DropDown, Expression.Passthrough, "Supply data immediately to the output parameters");
       Menu_AppendItem(menuExp.DropDown, Expression.Any, "Supply data to the output parameters when one or more conditions are meet");

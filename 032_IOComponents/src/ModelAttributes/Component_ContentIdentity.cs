@@ -1,6 +1,6 @@
 using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
-using Grasshopper.My.Resources;
+using My.Resources;
 using Grasshopper.Rhinoceros;
 using Grasshopper.Rhinoceros.Params;
 using Rhino.DocObjects;

@@ -59,6 +59,10 @@ namespace Rhino
     public static event EventHandler Closing;
     internal static void RaiseIdle() { Idle?.Invoke(null, EventArgs.Empty); }
     internal static void RaiseClosing() { Closing?.Invoke(null, EventArgs.Empty); }
+    /// <summary>Set by Exit: the host ends once the running command returns.</summary>
+    internal static bool ExitRequested { get; set; }
+    /// <summary>Asks the host to close once the running command has ended.</summary>
+    public static void Exit() { ExitRequested = true; }
 
     public static void Write(string message) { Console.Write(message); }
     public static void Write(string format, params object[] args) { Console.Write(format, args); }
@@ -80,6 +84,8 @@ namespace Rhino
       return ScriptRunner(script);
     }
     public static bool RunScript(uint documentSerialNumber, string script, bool echo) { return RunScript(script, echo); }
+    /// <summary>Runs one command by name through the host: Success when it ran, else Failure.</summary>
+    public static Commands.Result ExecuteCommand(RhinoDoc document, string commandName) { return RunScript(commandName, false) ? Commands.Result.Success : Commands.Result.Failure; }
     public static bool RunScript(string script, string mruDisplayString, bool echo) { return RunScript(script, echo); }
 
     /// <summary>Asks the licence service to refresh the licence: the service stand-in refuses.</summary>

@@ -29,6 +29,8 @@ namespace Rhino
       Layers = new DocObjects.Tables.LayerTable(this);
       Objects = new DocObjects.Tables.ObjectTable(this);
       Views = new DocObjects.Tables.ViewTable(this);
+      // A new (not headless) document is announced, as the host does for File New.
+      if (!headless) NewDocument?.Invoke(null, new DocumentEventArgs(this));
     }
 
     /// <summary>A new empty document that is not shown; the template is not read.</summary>
@@ -214,6 +216,8 @@ namespace Rhino
       }
     }
     public Geometry.MeshingParameters GetCurrentMeshingParameters() { return GetMeshingParameters(MeshingParameterStyle); }
+    /// <summary>The meshing settings of the analysis meshes: a copy of the document's current ones, for the caller to change.</summary>
+    public Geometry.MeshingParameters GetAnalysisMeshingParameters() { return new Geometry.MeshingParameters(GetCurrentMeshingParameters()); }
     public void SetCustomMeshingParameters(Geometry.MeshingParameters mp) { m_custom_meshing = mp; }
     DocObjects.Tables.NamedConstructionPlaneTable m_named_cplanes;
     public DocObjects.Tables.NamedConstructionPlaneTable NamedConstructionPlanes => m_named_cplanes ?? (m_named_cplanes = new DocObjects.Tables.NamedConstructionPlaneTable(this));

@@ -17,7 +17,7 @@ namespace Rhino
       {
         var args = m.Groups[2].Value.Split(',').Select(a => a.Trim().Trim('"')).Where(a => a.Length > 0).ToArray();
         var target = obj;
-        if (args.Length > 1 && Guid.TryParse(args[0], out Guid id))
+        if (args.Length > 0 && Guid.TryParse(args[0], out Guid id))
         {
           target = obj?.Document?.Objects.FindId(id) ?? RhinoDoc.ActiveDoc.Objects.FindId(id);
           args = args.Skip(1).ToArray();

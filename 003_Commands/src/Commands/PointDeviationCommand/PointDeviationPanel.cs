@@ -413,7 +413,8 @@ namespace Commands.Commands.PointDeviationCommand
     /// </summary>
     public void SetMode(bool start, bool shouldInvalidate)
     {
-      if (DataContext is PointDeviationViewModel vm)
+      var vm = DataContext as PointDeviationViewModel;
+      if (vm != null)
       {
         vm.Enabled = !start;
       }
@@ -438,7 +439,8 @@ namespace Commands.Commands.PointDeviationCommand
 
     private void PrivateUpdateViewModel()
     {
-      if (DataContext is PointDeviationViewModel vm)
+      var vm = DataContext as PointDeviationViewModel;
+      if (vm != null)
       {
         // The two unbound numeric edits are copied by hand; the other settings reach the view
         // model through bindings. UpdateValues runs last so it sees the new values.

@@ -15,7 +15,7 @@ using System;
 /// <summary>
 /// Command that saves the current window layout.
 /// </summary>
-public class SaveWindowLayoutCommand : Command
+public class SaveWindowLayoutCommand : Rhino.Commands.Command
 {
   /// <inheritdoc />
   public override string EnglishName

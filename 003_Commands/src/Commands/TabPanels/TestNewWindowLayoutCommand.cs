@@ -1,6 +1,5 @@
 using Rhino;
 using Rhino.Commands;
-using Rhino.PersistentSettings;
 using Rhino.UI.Internal.TabPanels;
 using RHC = Rhino.Commands;
 

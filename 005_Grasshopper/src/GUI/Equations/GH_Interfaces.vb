@@ -103,6 +103,7 @@ End Namespace
 
 Namespace Grasshopper.GUI.RemotePanel
   Public Interface IRcpItem
+    Property Bounds As Rectangle
     Sub OnDelete()
     Sub Render(ByVal graphics As Graphics)
     Function MouseDoubleClick(ByVal e As System.Windows.Forms.MouseEventArgs) As Canvas.GH_ObjectResponse

@@ -7,7 +7,7 @@ Namespace Grasshopper.GUI.RemotePanel
     ''' <summary>
     ''' Gets or sets the raw item rectangle.
     ''' </summary>
-    Public Overridable Property Bounds() As Rectangle
+    Public Overridable Property Bounds() As Rectangle Implements IRcpItem.Bounds
 
     ''' <summary>
     ''' Gets the desired height of this item.

@@ -431,23 +431,23 @@ Friend Class GH_ComponentCache
       _streamwriter.Write(item_value)
     End Sub
 
-    Public Sub SetInterval2D(item_name As String, item_value As GH_Interval2D) Implements GH_IWriter.SetInterval2D
+    Public Sub SetInterval2D(item_name As String, item_value As GH_IO.Types.GH_Interval2D) Implements GH_IWriter.SetInterval2D
       _streamwriter.Write(item_name)
       _streamwriter.Write(item_value)
     End Sub
 
-    Public Sub SetInterval2D(item_name As String, item_index As Integer, item_value As GH_Interval2D) Implements GH_IWriter.SetInterval2D
+    Public Sub SetInterval2D(item_name As String, item_index As Integer, item_value As GH_IO.Types.GH_Interval2D) Implements GH_IWriter.SetInterval2D
       _streamwriter.Write(item_name)
       _streamwriter.Write(item_index)
       _streamwriter.Write(item_value)
     End Sub
 
-    Public Sub SetLine(item_name As String, item_value As GH_Line) Implements GH_IWriter.SetLine
+    Public Sub SetLine(item_name As String, item_value As GH_IO.Types.GH_Line) Implements GH_IWriter.SetLine
       _streamwriter.Write(item_name)
       _streamwriter.Write(item_value)
     End Sub
 
-    Public Sub SetLine(item_name As String, item_index As Integer, item_value As GH_Line) Implements GH_IWriter.SetLine
+    Public Sub SetLine(item_name As String, item_index As Integer, item_value As GH_IO.Types.GH_Line) Implements GH_IWriter.SetLine
       _streamwriter.Write(item_name)
       _streamwriter.Write(item_index)
       _streamwriter.Write(item_value)
@@ -464,12 +464,12 @@ Friend Class GH_ComponentCache
       _streamwriter.Write(item_value)
     End Sub
 
-    Public Sub SetPlane(item_name As String, item_value As GH_Plane) Implements GH_IWriter.SetPlane
+    Public Sub SetPlane(item_name As String, item_value As GH_IO.Types.GH_Plane) Implements GH_IWriter.SetPlane
       _streamwriter.Write(item_name)
       _streamwriter.Write(item_value)
     End Sub
 
-    Public Sub SetPlane(item_name As String, item_index As Integer, item_value As GH_Plane) Implements GH_IWriter.SetPlane
+    Public Sub SetPlane(item_name As String, item_index As Integer, item_value As GH_IO.Types.GH_Plane) Implements GH_IWriter.SetPlane
       _streamwriter.Write(item_name)
       _streamwriter.Write(item_index)
       _streamwriter.Write(item_value)

@@ -620,7 +620,7 @@ Namespace Grasshopper.Kernel.Data
         ''' </summary>
         Function Write(ByVal writer As GH_IWriter) As Boolean Implements GH_IO.GH_ISerializable.Write
             writer.SetString("path", Me.ToString)
-            Return Nothing
+            Return True
         End Function
 
         ''' <summary>

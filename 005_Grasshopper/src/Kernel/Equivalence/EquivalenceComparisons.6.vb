@@ -1,7 +1,7 @@
 Imports System.Collections
 
 Namespace Grasshopper.Kernel.Equivalence
-  Friend Module EquivalenceComparisons
+  Partial Friend Module EquivalenceComparisons
 
     ''' <summary>
     ''' Treats two items as equal only when they are the same object instance.
@@ -15,7 +15,7 @@ Namespace Grasshopper.Kernel.Equivalence
       ''' <summary>
       ''' Reference equality is commutative.
       ''' </summary>
-      Public ReadOnly Property Commutative As Boolean Implements IBaseComparer.Commutative
+      Public ReadOnly Property Commutative As Boolean Implements IEquivalenceComparer.Commutative
         Get
           ' ReferenceEquals(x, y) always equals ReferenceEquals(y, x), so argument order never
           ' matters.

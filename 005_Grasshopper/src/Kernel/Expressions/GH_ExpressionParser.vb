@@ -298,7 +298,7 @@ Namespace Grasshopper.Kernel.Expressions
       Else
         ' Dispatch compares the runtime type's GUID with the listed GH_TypeLib ids. Any other goo
         ' type throws InvalidOperationException, and Nothing becomes an empty variant.
-        Dim id As Guid = val.GetType.GUID
+        Dim id As Guid = GetTypeId(val.GetType())
         If (id = GH_TypeLib.id_gh_bool) Then
           AddVariable(name, CType(val, GH_Boolean).Value)
         ElseIf (id = GH_TypeLib.id_gh_int) Then

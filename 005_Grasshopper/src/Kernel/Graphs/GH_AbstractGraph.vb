@@ -6,7 +6,7 @@ Imports Rhino.Geometry
 Imports Rhino.Geometry.Intersect
 Imports GH_IO.Serialization
 
-Namespace Grasshopper.Kernel.Graphs
+Namespace Grasshopper.Kernel
   Public MustInherit Class GH_AbstractGraph
     Implements IGH_Graph
     Private m_name As String = String.Empty
@@ -59,6 +59,9 @@ Namespace Grasshopper.Kernel.Graphs
     Public MustOverride Function ValueAt(ByVal t As Double) As Double Implements IGH_Graph.ValueAt
     Public MustOverride Function Write(ByVal writer As GH_IWriter) As Boolean Implements GH_ISerializable.Write
     Public MustOverride Function Read(ByVal reader As GH_IReader) As Boolean Implements GH_ISerializable.Read
+    Public MustOverride ReadOnly Property GraphTypeID As Guid Implements IGH_Graph.GraphTypeID
+    Public MustOverride ReadOnly Property Icon_16x16 As Image Implements IGH_Graph.Icon_16x16
+    Public MustOverride ReadOnly Property IsValid As Boolean Implements IGH_Graph.IsValid
 
     ''' <summary>
     ''' Occurs when the graph is changed, interactively or programmatically.

@@ -25,6 +25,7 @@ Namespace Grasshopper.Kernel.Graphs
     Dim c2_y As Double = 0.75
     Dim c3_x As Double = 1.0
     Dim c3_y As Double = 1.0
+    Private m_crv As Rhino.Geometry.Curve = Nothing
 
 #End Region
 

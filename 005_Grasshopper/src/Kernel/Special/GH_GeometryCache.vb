@@ -384,7 +384,7 @@ Public Class GH_GeometryCache
 
         ' Invalid or null values leave the Select and fall through to the bake-and-delete path
         ' below.
-        Select Case geo.GetType.GUID
+        Select Case GetTypeId(geo.GetType())
 
             Case GH_TypeLib.id_gh_point
                 Dim pt As Point3d = CType(geo, GH_Point).Value

@@ -249,7 +249,7 @@ Namespace Grasshopper.Kernel.Special
 
         If GroupByType Then
           ' Type codes: 0 point, 1 curve, 2 surface or brep, 3 mesh, 4 anything else.
-          Dim guid As Guid = geometry(i).GetType().GUID
+          Dim guid As Guid = GetTypeId(geometry(i).GetType())
 
           If guid = GH_TypeLib.id_gh_point Then
             p = p.AppendElement(0)

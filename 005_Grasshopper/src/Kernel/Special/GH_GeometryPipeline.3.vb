@@ -321,7 +321,7 @@ Namespace Grasshopper.Kernel.Special
           If GroupByType Then
             ' Compared by the goo class GUID. Branches are point 0, curve 1, surface or brep 2,
             ' mesh 3 and anything else 4. With both groupings the path is {0;layer;type}.
-            Dim gid As System.Guid = list1(i).GetType().GUID
+            Dim gid As System.Guid = GetTypeId(list1(i).GetType())
             If gid = GH_TypeLib.id_gh_point Then
               path = path.AppendElement(0)
             ElseIf gid = GH_TypeLib.id_gh_curve Then

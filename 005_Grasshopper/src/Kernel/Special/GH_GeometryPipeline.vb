@@ -449,7 +449,7 @@ Namespace Grasshopper.Kernel.Special
         If (GroupByType) Then
           ' Rhino 5 Compatibility Code
           ' Manually switch on geometry type
-          Select Case geom(i).GetType().GUID
+          Select Case GetTypeId(geom(i).GetType())
             Case GH_TypeLib.id_gh_point
               p = p.AppendElement(0)
             Case GH_TypeLib.id_gh_curve

@@ -412,6 +412,7 @@ Namespace Grasshopper.Kernel.Special
         m_domain = value
       End Set
     End Property
+    Friend m_domain As New Interval(0.0, 1.0)
 
     Public Property AutoDomain As Boolean
       Get
@@ -421,6 +422,7 @@ Namespace Grasshopper.Kernel.Special
         m_autodomain = value
       End Set
     End Property
+    Friend m_autodomain As Boolean = True
 
     Public Property GraphColour As Color
       Get
@@ -430,6 +432,7 @@ Namespace Grasshopper.Kernel.Special
         m_graphcolour = value
       End Set
     End Property
+    Friend m_graphcolour As Color = Color.FromArgb(255, 155, 0)
 #End Region
 
 #Region "Menu"
@@ -620,6 +623,7 @@ Namespace Grasshopper.Kernel.Special
         Return m_recording
       End Get
     End Property
+    Private m_recording As VT_Recording
 #End Region
 
 #Region "GH_Param<GH_Number>"

@@ -91,7 +91,7 @@ Namespace Grasshopper.Kernel.Types
 
     Public Overrides Function ToString() As String
       ' Invalid objects give a fixed text instead of calling ToString on the value.
-      If ObjectIsValid Then
+      If IsValid Then
         Return Value.ToString()
       End If
       Return "Invalid Angular Dimension"

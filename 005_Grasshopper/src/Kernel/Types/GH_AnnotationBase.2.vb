@@ -666,6 +666,16 @@ Namespace Grasshopper.Kernel.Types
     End Function
 #End Region
 
+#Region "Variable definition"
+    Private m_ref_guid As Guid = Guid.Empty
+    Private m_objref As ObjRef
+    Private m_display As AnnotationBase
+    Private m_corners As Point3d()
+    Private m_parent_crc As UInteger
+    Private m_overrides As ModelAnnotationStyle
+    Private m_style As ModelAnnotationStyle
+#End Region
+
 #Region "preview / display functions"
     Private m_clipping_box As BoundingBox?
     Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox

@@ -101,11 +101,11 @@ Namespace Grasshopper.Kernel.Types
     Public Overrides Function CastTo(Of T)(ByRef target As T) As Boolean
       ' Target types are matched by GUID. Arc is returned as stored and NurbsCurve is converted.
       ' Anything else falls through to CastToPriv.
-      If GetType(T).GUID.Equals(GetType(Arc).GUID) Then
+      If GetTypeId(GetType(T)).Equals(GetTypeId(GetType(Arc))) Then
         target = CType(CObj(m_value), T)
         Return True
       End If
-      If GetType(T).GUID.Equals(GetType(NurbsCurve).GUID) Then
+      If GetTypeId(GetType(T)).Equals(GetTypeId(GetType(NurbsCurve))) Then
         target = CType(CObj(m_value.ToNurbsCurve()), T)
         Return True
       End If

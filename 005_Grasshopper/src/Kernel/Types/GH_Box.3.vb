@@ -185,21 +185,21 @@ Namespace Grasshopper.Kernel.Types
       Return False
     End Function
     Public Overrides Function CastTo(Of T)(ByRef target As T) As Boolean
-      If GetType(T).GUID.Equals(GetType(Box).GUID) Then
+      If GetTypeId(GetType(T)).Equals(GetTypeId(GetType(Box))) Then
         target = CType(CObj(m_value), T)
         Return True
       End If
-      If GetType(T).GUID.Equals(GetType(Brep).GUID) Then
+      If GetTypeId(GetType(T)).Equals(GetTypeId(GetType(Brep))) Then
         target = CType(CObj(Brep()), T)
         Return True
       End If
-      If GetType(T).GUID.Equals(GetType(Mesh).GUID) Then
+      If GetTypeId(GetType(T)).Equals(GetTypeId(GetType(Mesh))) Then
         target = CType(CObj(Mesh()), T)
         Return True
       End If
       ' Gives the diagonal of the world-aligned bounding box from min to max. A box from (0,0,0)
       ' to (1,2,3) yields a line about 3.74 long (√14).
-      If GetType(T).GUID.Equals(GetType(GH_Line).GUID) AndAlso m_value.IsValid Then
+      If GetTypeId(GetType(T)).Equals(GetTypeId(GetType(GH_Line))) AndAlso m_value.IsValid Then
         Dim diag = New GH_Line(New Line(m_value.BoundingBox.Min, m_value.BoundingBox.Max))
         target = CType(CObj(diag), T)
         Return True

@@ -195,11 +195,11 @@ Namespace Grasshopper.Kernel.Types
     Public Overrides Function CastTo(Of T)(ByRef target As T) As Boolean
       ' A null Brep fails every cast.
       If (m_value Is Nothing) Then Return False
-      If GetType(T).GUID.Equals(GetType(Brep).GUID) Then
+      If GetTypeId(GetType(T)).Equals(GetTypeId(GetType(Brep))) Then
         target = CType(CObj(m_value), T)
         Return True
       End If
-      If (GetType(T).GUID.Equals(GetType(GH_Surface).GUID)) Then
+      If (GetTypeId(GetType(T)).Equals(GetTypeId(GetType(GH_Surface)))) Then
         Dim s_srf As BrepFace
         ' Only the first face becomes the surface and any other faces are dropped.
         s_srf = m_value.Faces.Item(0)

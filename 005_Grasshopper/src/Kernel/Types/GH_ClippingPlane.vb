@@ -286,7 +286,7 @@ Namespace Grasshopper.Kernel.Types
 
       If GetType(T).IsAssignableFrom(GH_TypeLib.t_rc_clippingplane) Then
         If m_value Is Nothing Then Return False
-        Dim obj As Object = CType(m_value.DuplicateShallow, T)
+        Dim obj As Object = CType(CObj(m_value.DuplicateShallow), T)
         target = DirectCast(obj, T)
         Return True
 
@@ -848,6 +848,7 @@ Namespace Grasshopper.Kernel.Types
 #Region "variables"
     Private m_ref_guid As Guid = Guid.Empty
 #End Region
+    Private m_objref As ObjRef
 
   End Class
 

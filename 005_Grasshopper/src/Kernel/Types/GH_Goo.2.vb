@@ -95,9 +95,9 @@ Partial Public MustInherit Class GH_GeometricGoo(Of T)
   End Property
 
   Public Overridable Function LoadGeometry() As Boolean Implements IGH_GeometricGoo.LoadGeometry
-    ' Subclasses that support loading must override this. The document overload forwards here and
-    ' ignores the document.
-    Throw New NotSupportedException()
+    ' Subclasses that support loading override this; the base has nothing to load. The document
+    ' overload forwards here and ignores the document.
+    Return True
   End Function
 
   Public Overridable Function LoadGeometry(doc As Rhino.RhinoDoc) As Boolean Implements IGH_GeometricGoo.LoadGeometry
@@ -105,8 +105,8 @@ Partial Public MustInherit Class GH_GeometricGoo(Of T)
   End Function
 
   Public Overridable Sub ClearCaches() Implements IGH_GeometricGoo.ClearCaches
-    ' Always throws, so an override must not call this base version.
-    Throw New NotSupportedException()
+    ' Only referenced geometry is dropped, since it can be loaded again from its document.
+    If IsReferencedGeometry Then m_value = Nothing
   End Sub
 
 #End Region

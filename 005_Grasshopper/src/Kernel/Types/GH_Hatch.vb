@@ -621,6 +621,12 @@ Namespace Grasshopper.Kernel.Types
 
       Return Color.FromArgb(alpha, red, green, blue)
     End Function
+    ''' <summary>
+    ''' The points and lines the pattern shows in the viewport (the pattern scale depends on the viewport).
+    ''' </summary>
+    Private Function ViewportWires(pipeline As DisplayPipeline, viewport As RhinoViewport) As (Point3d(), Line())
+      Return CreateWires(viewport)
+    End Function
     Private Function CreateWires(viewport As RhinoViewport) As (Point3d(), Line())
       Dim wire_points As Point3d() = Array.Empty(Of Point3d)()
       Dim wire_lines As Line() = Array.Empty(Of Line)()
@@ -633,17 +639,17 @@ Namespace Grasshopper.Kernel.Types
           Me.m_value.CreateDisplayGeometry(hatch_pattern, Me.m_pattern.DisplayScale(viewport), Me.m_boundaries, wire_lines, Nothing)
         End Using
 
-        If Me.m_pattern.Lines.Any(Function(line) If(line?.Segments?.Any(Function(x) (x >= 0) OrElse (x < RhinoMath.ZeroTolerance)), False)) Then
+        If Me.m_pattern.Lines.Any(Function(line) If(line?.Segments?.Any(Function(x) (x >= 0) OrElse (x < Rhino.RhinoMath.ZeroTolerance)), False)) Then
           ' Zero-length lines from the pattern become points at their midpoints, and only lines
           ' with distinct ends stay as lines. For example, a line from (1,2,0) to (1,2,0) becomes
           ' the point (1,2,0).
           wire_points = wire_lines.
-          Where(Function(line) line.From.EpsilonEquals(line.To, RhinoMath.ZeroTolerance)).
+          Where(Function(line) line.From.EpsilonEquals(line.To, Rhino.RhinoMath.ZeroTolerance)).
           Select(Function(x) x.From * 0.5 + x.To * 0.5).
           ToArray()
 
           wire_lines = wire_lines.
-          Where(Function(line) Not line.From.EpsilonEquals(line.To, RhinoMath.ZeroTolerance)).
+          Where(Function(line) Not line.From.EpsilonEquals(line.To, Rhino.RhinoMath.ZeroTolerance)).
           ToArray()
         End If
       End If

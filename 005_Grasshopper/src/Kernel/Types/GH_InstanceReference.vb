@@ -235,6 +235,13 @@ Namespace Grasshopper.Kernel.Types
       End Get
     End Property
 
+#Region "Variable definition"
+    Private m_ref_guid As Guid = Guid.Empty
+    Private m_objref As ObjRef
+    Private m_idef As Rhinoceros.Model.ModelInstanceDefinition
+    Private m_clipping_box As BoundingBox?
+#End Region
+
 #Region "GeometryLoading"
     Public Overrides Function LoadGeometry() As Boolean
       ' The stored ObjRef carries its own document, so it takes precedence over the base loading
@@ -646,7 +653,7 @@ Namespace Grasshopper.Kernel.Types
         ' the previews.
         args.PushModelTransform(args.ModelTransform * Me.Value.Xform)
 
-        For Each geometry In def_objects
+        For Each geometry As Object In def_objects
           If geometry Is Nothing Then Continue For
           CType(geometry, IGH_RenderAwareData).AppendRenderGeometry(args, material)
         Next

@@ -117,6 +117,29 @@ Namespace Grasshopper.Kernel.Types
         Return Boundingbox
       End Get
     End Property
+    ''' <summary>Colours of the plane's x, y and z axes in previews.</summary>
+    Public Shared ReadOnly Property UAxisColor As Color = Color.FromArgb(150, 0, 0)
+    Public Shared ReadOnly Property VAxisColor As Color = Color.FromArgb(0, 150, 0)
+    Public Shared ReadOnly Property WAxisColor As Color = Color.FromArgb(0, 0, 150)
+
+    Public Shared Sub DrawPlane(pipeline As Rhino.Display.DisplayPipeline, plane As Plane)
+      DrawPlane(pipeline, plane, CentralSettings.PreviewPlaneRadius, 4, Color.Black, UAxisColor, VAxisColor)
+    End Sub
+    ''' <summary>
+    ''' A square grid of gridCount cells each way out to the radius, with the x and y axes drawn in their colours.
+    ''' </summary>
+    Public Shared Sub DrawPlane(pipeline As Rhino.Display.DisplayPipeline, plane As Plane, radius As Double, gridCount As Integer,
+                                gridColor As Color, xColor As Color, yColor As Color)
+      If pipeline Is Nothing OrElse Not plane.IsValid OrElse gridCount < 1 Then Return
+      For i As Integer = -gridCount To gridCount
+        Dim t As Double = radius * i / gridCount
+        pipeline.DrawLine(plane.PointAt(-radius, t), plane.PointAt(radius, t), gridColor)
+        pipeline.DrawLine(plane.PointAt(t, -radius), plane.PointAt(t, radius), gridColor)
+      Next
+      pipeline.DrawLine(plane.Origin, plane.PointAt(radius, 0), xColor)
+      pipeline.DrawLine(plane.Origin, plane.PointAt(0, radius), yColor)
+    End Sub
+
     Public Sub DrawViewportWires(ByVal args As GH_PreviewWireArgs) Implements IGH_PreviewData.DrawViewportWires
     End Sub
     Public Sub DrawViewportMeshes(ByVal args As GH_PreviewMeshArgs) Implements IGH_PreviewData.DrawViewportMeshes

@@ -73,6 +73,11 @@ Namespace Grasshopper.Kernel.Types
 
 #End Region
 
+#Region " Variables "
+    Private m_ref_guid As Guid = Guid.Empty
+    Private m_objref As ObjRef
+#End Region
+
 #Region " IGH_GeometricGooWithObjRef Implementation "
 
     ''' <summary>

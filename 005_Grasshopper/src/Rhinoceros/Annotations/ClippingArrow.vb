@@ -221,6 +221,13 @@ Namespace Grasshopper.Rhinoceros.Annotations
 
       Public Property ArrowType As ClippingArrowType?
 
+      ''' <summary>Attributes make an arrow only once the arrow type is set.</summary>
+      Friend ReadOnly Property IsValid As Boolean
+        Get
+          Return ArrowType.HasValue
+        End Get
+      End Property
+
       Public Overrides Function Equals(other As Object) As Boolean
         Return Me.Equals(other, EquivalenceComparisons.DefaultEquality)
       End Function

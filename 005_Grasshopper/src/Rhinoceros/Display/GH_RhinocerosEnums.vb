@@ -2,6 +2,8 @@ Namespace Grasshopper.Rhinoceros.Display
   Friend Enum DisplayScalingStyle
     Drafting = 0
     Model = 1
+    ' Hatches name the drafting (page) scale Page.
+    Page = 0
   End Enum
 End Namespace
 

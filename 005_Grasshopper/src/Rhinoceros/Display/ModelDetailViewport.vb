@@ -225,7 +225,7 @@ Namespace Grasshopper.Rhinoceros.Display
 
                     ' The manifest lookup and the attribute copy both run inside one synchronized
                     ' scope.
-                    Using ModelManifest.SynchronizedScope()
+                    Using ModelManifest.SynchronizedScope(True)
                         ' Deleted objects count as unresolved references.
                         If Not ModelManifest.TryGetReference(document, modelContent.ReferenceID, model) OrElse model.Attribs.Deleted Then Return False
 

@@ -308,7 +308,7 @@ Namespace Grasshopper.Rhinoceros.Display
 
       End Function
       Public Shared Iterator Function Collect( doc As Rhino.RhinoDoc ) As IEnumerable(Of Object)
-        For Each cplane In doc.NamedConstructionPlanes
+        For Each cplane As Object In doc.NamedConstructionPlanes
           Yield cplane
         Next
       End Function

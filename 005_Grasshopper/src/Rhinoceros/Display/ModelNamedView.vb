@@ -1,4 +1,3 @@
-#If RHINO_SDK
 
 Imports System.Collections.Generic
 Imports System.ComponentModel
@@ -97,7 +96,7 @@ Namespace Grasshopper.Rhinoceros.Display
         Dim casted = CType(data, ModelView)
         ' A runtime id is kept only for referenced views of type Perspective or lower; any other
         ' view gets no id and is matched later by name alone.
-        Return CType(New Attributes() With {.RuntimeId = If(casted.m_viewtype > ModelViewType.Perspective OrElse Not DirectCast(casted, IGH_GeometricGoo).IsReferencedGeometry, New ModelContentId?, New ModelContentId?(New ModelContentId(DirectCast(casted, IGH_GeometricGoo).ReferenceID))), .Path = casted.Title, .View = casted}, ModelNamedView)
+        Return CType(New Attributes() With {.RuntimeId = If(casted.m_viewtype > ModelView.ViewType.Model OrElse Not DirectCast(casted, IGH_GeometricGoo).IsReferencedGeometry, New ModelContentId?, New ModelContentId?(New ModelContentId(DirectCast(casted, IGH_GeometricGoo).ReferenceID))), .Path = casted.Title, .View = casted}, ModelNamedView)
 
       Else
         Return Nothing
@@ -406,7 +405,7 @@ Namespace Grasshopper.Rhinoceros.Display
       End Function
 
       Public Shared Iterator Function Collect(doc As RhinoDoc) As IEnumerable(Of Object)
-        For Each view In doc.NamedViews
+        For Each view As Object In doc.NamedViews
           Yield view
         Next
       End Function
@@ -418,4 +417,3 @@ Namespace Grasshopper.Rhinoceros.Display
     #End Region
   End Class
 End Namespace
-#End If

@@ -258,6 +258,9 @@ Namespace Grasshopper.Rhinoceros.Drafting
       _Value = value
     End Sub
 
+    ''' <summary>The object's own width of the default print weight.</summary>
+    Friend Shared ReadOnly Property [Default] As New ObjectDraftingLineWidth(Value.Default)
+
     Protected Friend Overrides Function ScriptVariable() As Object
       Return _Value
     End Function

@@ -31,7 +31,7 @@ Namespace Grasshopper.Rhinoceros.Model
     ''' through an instance.
     ''' </summary>
     Private Shared ReadOnly _DefaultAttribs As New Attributes
-    Private Shared ReadOnly SharedContentEnabler As ModelContentEnabler
+    Friend Shared ReadOnly SharedContentEnabler As ModelContentEnabler
     Shared Sub New()
       ' Goes through the widening operator from Attributes, so Default has a WorldXY compass and
       ' no latitude, longitude or elevation.

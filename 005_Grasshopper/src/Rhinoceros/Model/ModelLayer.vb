@@ -1041,7 +1041,7 @@ Namespace Grasshopper.Rhinoceros.Model
       If Not IsValid AndAlso Not CentralSettings.UserOkayWithBakingInvalidObject(TypeName.ToLowerInvariant) Then Return False
 
       Dim output As String = Nothing
-      If Not PushContent(Me, PushContentContext.Bake.Content(doc, Nothing), output) Then Return False
+      If Not ModelContentExtension.PushContent(Me, PushContentContext.Bake.Content(doc, Nothing), output) Then Return False
       If Guid.TryParse(output, obj_guid) Then ContentEnabler.TrackContent(doc.Manifest.FindId(obj_guid), Nothing)
 
       ' Success means a non-empty id was parsed from the push output. That layer is then tracked

@@ -262,7 +262,7 @@ Namespace Grasshopper.Rhinoceros.Model
       Dim effective = ToAttributes()
       effective.Layer = EffectiveLayer(parents)
 
-      Dim objectRender = If(effective.Render, ObjectRender.ByLayer)
+      Dim objectRender = If(effective.Render, Global.Grasshopper.Rhinoceros.Render.ObjectRender.ByLayer)
       If objectRender IsNot Nothing Then
         ' Only a material that does not come from the object is resolved. An object material is
         ' kept as it is.
@@ -273,7 +273,7 @@ Namespace Grasshopper.Rhinoceros.Model
         End If
       End If
 
-      Dim objectDisplay = If(effective.Display, ObjectDisplay.ByLayer)
+      Dim objectDisplay = If(effective.Display, Global.Grasshopper.Rhinoceros.Display.ObjectDisplay.ByLayer)
       If objectDisplay IsNot Nothing Then
         If objectDisplay.Color.HasValue AndAlso objectDisplay.Color.Value.Source <> ObjectColorSource.ColorFromObject Then
           Dim displayAttributes = objectDisplay.ToAttributes()
@@ -282,7 +282,7 @@ Namespace Grasshopper.Rhinoceros.Model
         End If
       End If
 
-      Dim objectDrafting = If(effective.Drafting, ObjectDrafting.ByLayer)
+      Dim objectDrafting = If(effective.Drafting, Global.Grasshopper.Rhinoceros.Drafting.ObjectDrafting.ByLayer)
       If objectDrafting IsNot Nothing Then
         Dim inheritsColor = objectDrafting.Color.HasValue AndAlso objectDrafting.Color.Value.Source <> ObjectPlotColorSource.PlotColorFromObject
         Dim inheritsLinetype = objectDrafting.Linetype.HasValue AndAlso objectDrafting.Linetype.Value.Source <> ObjectLinetypeSource.LinetypeFromObject

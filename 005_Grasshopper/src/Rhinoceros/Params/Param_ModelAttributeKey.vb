@@ -438,7 +438,7 @@ Namespace Grasshopper.Rhinoceros.Params
           Continue For
         End If
 
-        Dim userStrings As Collections.Specialized.NameValueCollection = Nothing
+        Dim userStrings As System.Collections.Specialized.NameValueCollection = Nothing
         Dim obj As RhinoObject = TryCast(i, RhinoObject)
         If obj IsNot Nothing Then
           userStrings = obj.Attributes.GetUserStrings

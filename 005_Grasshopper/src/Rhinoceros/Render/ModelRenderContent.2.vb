@@ -557,6 +557,38 @@ Namespace Grasshopper.Rhinoceros.Render
         End Class
 
 #End Region
-    End Class
+  
+    Friend Shared Function ChildSlotAmount(ByVal renderContent As Rhino.Render.RenderContent, ByVal slotName As String) As Double?
+      If renderContent Is Nothing Then Return Nothing
+
+      ' The math runs in Single and is then widened. A slot amount of 100 gives (100 - 0.01) *
+      ' 0.01, about 0.9999 rather than 1.0, and 50 gives about 0.4999.
+      Return CDbl((CSng(renderContent.ChildSlotAmount(slotName)) - 0.01F) * 0.01F)
+    End Function
+
+    ''' <summary>
+    ''' Name, notes and tags are moved out to the ByRef parameters and blanked on the copy, and the
+    ''' copy is detached from any document. Trailing line feeds are trimmed from the notes.
+    ''' </summary>
+    Protected Friend Shared Function DuplicateContent(Of TContent As Rhino.Render.RenderContent)(ByVal renderContent As TContent, <Runtime.InteropServices.Out> ByRef name As String, <Runtime.InteropServices.Out> ByRef notes As String, <Runtime.InteropServices.Out> ByRef tags As String) As TContent
+      name = If(renderContent.Name, String.Empty)
+      notes = If(renderContent.Notes, String.Empty).TrimEnd(vbLf(0))
+      tags = If(renderContent.Tags, String.Empty)
+
+      Dim content As TContent = DirectCast(renderContent.MakeCopy(), TContent)
+      content.Name = String.Empty
+      content.Notes = String.Empty
+      content.Tags = String.Empty
+      content.DocumentAssoc = Nothing
+      Return content
+    End Function
+
+    Friend Overloads Shared Function [FindByName](Of T As Rhino.Render.RenderContent)(ByVal table As IEnumerable(Of T), ByVal name As String) As T
+      ' Returns the first non-reference content whose name matches under
+      ' ModelContentName.Comparer, or Nothing when none matches.
+      Return table.FirstOrDefault(Function(x) Not x.IsReference() AndAlso ModelContentName.Comparer.Equals(x.Name, name))
+    End Function
+
+  End Class
 
 End Namespace

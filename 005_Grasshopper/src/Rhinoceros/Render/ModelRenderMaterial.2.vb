@@ -92,7 +92,7 @@ Namespace Grasshopper.Rhinoceros.Render
       Private Shared Function ToColor4f(rgba As ColorRGBA) As Color4f
         Return New Color4f(CSng(rgba.R), CSng(rgba.G), CSng(rgba.B), CSng(rgba.A))
       End Function
-      Friend Shared Shadows Function From(color As ColorRGBA) As Attributes
+      Friend Shared Shadows Function From(color As ColorRGBA, Optional name As String = Nothing) As Attributes
         Dim diffuse As Color4f = ToColor4f(color)
         ' Emission follows the diffuse hue at half its saturation and a quarter of its lightness,
         ' so a coloured material keeps a dim glow of the same hue.
@@ -122,7 +122,7 @@ Namespace Grasshopper.Rhinoceros.Render
         ' material where it is True.
         rc.Fields.Add("gh-display-material"     , True)
 
-        Return New Attributes(rc)
+        Return New Attributes(rc) With {._Path = name}
       End Function
       Friend Shared Shadows Function From(material As Material, Optional document As RhinoDoc = Nothing) As Attributes
 
@@ -130,7 +130,7 @@ Namespace Grasshopper.Rhinoceros.Render
 
         ' The material's own document wins over the argument. The argument is only used when the
         ' material reports none.
-        document = If(ModelComponentExtensions.Document(material), document)
+        document = If(ModelComponentExtension.Document(material), document)
         ' System components such as the default material may convert without a document; any other
         ' material needs one.
         If Not material.IsSystemComponent AndAlso document Is Nothing Then
@@ -251,6 +251,13 @@ Namespace Grasshopper.Rhinoceros.Render
         Return _DefaultAttribs
       End Get
     End Property
+    Friend ReadOnly Property IsNone As Boolean
+      Get
+        ' Compares by reference, not by value, so only instances built on the default's own
+        ' attributes object count as none.
+        Return Attribs Is [Default].Attribs
+      End Get
+    End Property
     Friend Shared ReadOnly Property [Default] As ModelRenderMaterial
       Get
         Return _Default
@@ -293,7 +300,7 @@ Namespace Grasshopper.Rhinoceros.Render
       ' Materials from reference models are not converted.
       If material.ReferenceModelSerialNumber <> 0 Then Return Nothing
 
-      Dim document As RhinoDoc = ModelComponentExtensions.Document(material)
+      Dim document As RhinoDoc = ModelComponentExtension.Document(material)
       ' A material outside any document is converted by value instead of being looked up.
       If document Is Nothing Then
         Return Attributes.From(material)

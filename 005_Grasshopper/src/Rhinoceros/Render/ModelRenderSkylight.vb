@@ -228,14 +228,14 @@ Public NotInheritable Class ModelRenderSkylight : Inherits ModelContent
       MyBase.WriteData(writer)
       ModelData.Write(writer, "Enabled", Me.Enabled)
       ModelData.Write(writer, "EnvironmentOverride", Me.EnvironmentOverride)
-      Write(Of ModelRenderEnvironment)(writer, "Environment", Me.Environment)
+      ModelData.Write(Of ModelRenderEnvironment)(writer, "Environment", Me.Environment)
       Return True
     End Function
     Protected Overrides Function ReadData(reader As GH_IO.Serialization.GH_IReader) As Boolean
       MyBase.ReadData(reader)
       ModelData.Read(reader, "Enabled", Me.Enabled)
       ModelData.Read(reader, "EnvironmentOverride", Me.EnvironmentOverride)
-      Read(Of ModelRenderEnvironment)(reader, "Environment", Me.Environment)
+      ModelData.Read(Of ModelRenderEnvironment)(reader, "Environment", Me.Environment)
       Return True
     End Function
 

@@ -1119,6 +1119,33 @@ Namespace Grasshopper.Rhinoceros.Render
       Return result
     End Function
 
+    Friend Shared Sub PushReferences(rhinoObject As RhinoObject, mappings As IEnumerable(Of ModelTextureMapping))
+      If rhinoObject Is Nothing OrElse mappings Is Nothing Then Return
+      Dim channels = rhinoObject.GetTextureChannels()
+      ' An unset channel counts as 1. Object channels not named by any input mapping are cleared
+      ' first.
+      Dim goodchans = mappings.Select(Function(m) (m.Channel.GetValueOrDefault(1))).Distinct().ToArray()
+      For Each chan In channels.Except(goodchans)
+        rhinoObject.SetTextureMapping(chan, CType(Nothing, TextureMapping))
+      Next
+      For Each mapping In mappings
+        If mapping Is Nothing Then Continue For
+        Dim ch = mapping.Channel.GetValueOrDefault(1)
+        Dim xform As Transform = Nothing
+        Dim existing = rhinoObject.GetTextureMapping(ch, xform)
+        Dim current = Attributes.From(existing, ch, xform)
+
+        ' A mapping with an Id must match exactly. One without an Id uses Alike equivalence, so
+        ' its unset fields do not force a rewrite of what the object already has.
+        Dim resolve = If(mapping.Id.HasValue, EquivalenceComparisons.DefaultEquivalence, EquivalenceComparisons.AlikeEquivalence)
+
+        ' An equivalent mapping on the channel is left untouched, which avoids calling
+        ' SetTextureMapping needlessly.
+        If current IsNot Nothing AndAlso resolve.Equivalents(mapping, CType(current, ModelTextureMapping)) Then Continue For
+        Dim map = mapping.ToTextureMapping(xform)
+        If map IsNot Nothing Then rhinoObject.SetTextureMapping(ch, map)
+      Next
+    End Sub
     Friend Overrides Sub GetReferences(references As ISet(Of ModelContentId))
       ' Only the runtime id is reported, so attributes without one add nothing.
       If Attribs.RuntimeId.HasValue Then references.Add(Attribs.RuntimeId.Value)

@@ -41,6 +41,11 @@ public static class ThemeRegistry
     }
   }
 
+  /// <summary>
+  /// The looks of the storage pickers (file dialogs) the editor opens: those of the active theme.
+  /// </summary>
+  public static Rhino.Runtime.Code.Storage.StorageSiteTheme StorageSiteTheme => new() { Appearance = ActiveTheme.Appearance };
+
   public static Theme Find(string name) => s_themes.FirstOrDefault(t => string.Equals(t.Name, name, StringComparison.OrdinalIgnoreCase));
 
   /// <summary>

@@ -63,13 +63,14 @@ namespace RhinoCodePlatform.Rhino3D.GH1.Converters
     {
       // Null converting back to the source type always succeeds as null; other nulls go to the
       // hint.
-      if (data == null && direction == ConvertDirection.ToSourceType)
+      if (data == null && direction == ConvertDirection.Outgoing)
       {
         target = data;
         return true;
       }
 
-      return _hint.Cast(data, out target);
+      target = null;
+      return _hint.Cast(data, ref target);
     }
   }
 }

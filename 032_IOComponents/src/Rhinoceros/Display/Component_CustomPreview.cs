@@ -5,7 +5,7 @@ using Grasshopper.Kernel;
 using Grasshopper.Kernel.Data;
 using Grasshopper.Kernel.Parameters;
 using Grasshopper.Kernel.Types;
-using Grasshopper.My.Resources;
+using My.Resources;
 using Grasshopper.Rhinoceros;
 using Grasshopper.Rhinoceros.Drafting;
 using Grasshopper.Rhinoceros.Drafting.Params;

@@ -389,7 +389,7 @@ namespace IOComponents.Rhinoceros.Query
     {
       Menu_AppendSeparator(menu);
       var toggle = Menu_AppendItem(menu, "Synchronise", Menu_Syncronise, IsSyncroniseCapable, ExpireOnModelEvent);
-      toggle.Image = global::Grasshopper.My.Resources.Res_ContextMenu.Modifier_Synchronize_16x16;
+      toggle.Image = global::My.Resources.Res_ContextMenu.Modifier_Synchronize_16x16;
       toggle.ToolTipText = "When checked, this component triggers an update when relevant model content changes.";
       base.AppendAdditionalMenuItems(menu);
     }

@@ -10,6 +10,8 @@ namespace Rhino.Display
     public DisplayPipelineAttributes DisplayPipelineAttributes { get; } = new DisplayPipelineAttributes();
     public RhinoViewport Viewport => RhinoDoc.ActiveDoc.Views.ActiveView.ActiveViewport;
     public DepthMode DepthMode { get; set; }
+    /// <summary>The thickness (in pixels) curves are drawn with unless told otherwise.</summary>
+    public int DefaultCurveThickness => 1;
     public bool IsPrinting => false;
     public bool IsInViewCapture => false;
     public bool IsShadowPrepass => false;

@@ -150,6 +150,10 @@ namespace Rhino.Display
     public bool GetCameraFrame(out Plane frame) { var vi = Snapshot(); frame = new Plane(vi.CameraLocation, vi.CameraX, vi.CameraY); return vi.IsValidCamera; }
     public double ScreenPortAspect => Size.Height == 0 ? 0 : (double)Size.Width / Size.Height;
     public System.Drawing.Rectangle GetScreenPort() { return Bounds; }
+    public bool GetScreenPort(out int portLeft, out int portRight, out int portBottom, out int portTop, out int portNear, out int portFar)
+    {
+      var b = Bounds; portLeft = b.Left; portRight = b.Right; portBottom = b.Bottom; portTop = b.Top; portNear = 0; portFar = 0; return true;
+    }
     public bool GetWorldToScreenScale(Point3d pointInFrustum, out double pixelsPerUnit)
     {
       pixelsPerUnit = Snapshot().GetWorldToScreenScale(pointInFrustum);
@@ -198,6 +202,7 @@ namespace Rhino.Display
       return c;
     }
     public bool SetUserStrings(System.Collections.Specialized.NameValueCollection strings) { if (strings != null) foreach (string k in strings.AllKeys) SetUserString(k, strings[k]); return true; }
+    public bool SetUserStrings(System.Collections.Generic.IEnumerable<System.Collections.Generic.KeyValuePair<string, string>> strings) { return SetUserStrings(strings, true); }
     public bool SetUserStrings(System.Collections.Generic.IEnumerable<System.Collections.Generic.KeyValuePair<string, string>> strings, bool append) { if (!append) m_user_strings.Clear(); if (strings != null) foreach (var pair in strings) SetUserString(pair.Key, pair.Value); return true; }
     public bool DeleteUserString(string key) { return m_user_strings.Remove(key ?? string.Empty); }
     public override string ToString() { return Name; }

@@ -15,6 +15,9 @@ namespace Rhino.Display
     bool m_scale_to_fit;
 
     public ViewCaptureSettings() { }
+    /// <summary>Settings for capturing a whole layout page (its size in millimetres) at the resolution.</summary>
+    public ViewCaptureSettings(RhinoPageView sourcePageView, double dpi)
+      : this(sourcePageView, new Size((int)Math.Round((sourcePageView?.PageWidth ?? 0) / 25.4 * dpi), (int)Math.Round((sourcePageView?.PageHeight ?? 0) / 25.4 * dpi)), dpi) { }
     /// <summary>Settings for capturing the view's active viewport onto a whole page of the size (in dots) at the resolution.</summary>
     public ViewCaptureSettings(RhinoView sourceView, Size mediaSize, double dpi)
     {

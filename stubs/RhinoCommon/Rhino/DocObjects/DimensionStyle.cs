@@ -10,6 +10,13 @@ namespace Rhino.DocObjects
   [Serializable]
   public class DimensionStyle : ModelComponent
   {
+    /// <summary>A blank image of the size: the display draws nothing here.</summary>
+    public Bitmap CreatePreviewBitmap(int width, int height, bool wireframe)
+    {
+      var bitmap = new Bitmap(Math.Max(1, width), Math.Max(1, height));
+      using (var g = Graphics.FromImage(bitmap)) g.Clear(Color.White);
+      return bitmap;
+    }
     public enum Field
     {
       Unset = 0,

@@ -162,6 +162,7 @@ namespace Rhino.DocObjects
       public static HatchPattern Hatch2 => Lines("Hatch2", L(45, 0.5), new HatchLine(RhinoMath.ToRadians(45), new Point2d(0, 0.125), new Vector2d(0, 0.5), null));
       public static HatchPattern Hatch3 => Lines("Hatch3", L(45, 0.125), L(135, 0.125));
       public static HatchPattern HatchDash => Lines("HatchDash", L(45, 0.125), new HatchLine(RhinoMath.ToRadians(135), Point2d.Origin, new Vector2d(0, 0.125), new[] { 0.125, -0.125 }));
+      public static HatchPattern Dash => Lines("Dash", new HatchLine(RhinoMath.ToRadians(45), Point2d.Origin, new Vector2d(0, 0.125), new[] { 0.125, -0.125 }));
       public static HatchPattern Grid => Lines("Grid", L(0, 0.25), L(90, 0.25));
       public static HatchPattern Grid60 => Lines("Grid60", L(0, 0.25), L(60, 0.25), L(120, 0.25));
       public static HatchPattern Plus => Lines("Plus", new HatchLine(0, new Point2d(-0.125, 0), new Vector2d(0, 1), new[] { 0.25, -0.75 }), new HatchLine(Math.PI / 2, new Point2d(0, -0.125), new Vector2d(0, 1), new[] { 0.25, -0.75 }));

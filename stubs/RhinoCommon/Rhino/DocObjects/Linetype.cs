@@ -14,6 +14,31 @@ namespace Rhino.DocObjects
 
     public Linetype() { }
 
+    /// <summary>The line patterns of a pattern file: "*Name,description" starts one, the next "A,..." line holds its
+    /// dashes (positive), gaps (negative) and dots (zero).</summary>
+    public static Linetype[] ReadFromFile(string path)
+    {
+      var result = new List<Linetype>();
+      Linetype current = null;
+      foreach (var raw in System.IO.File.ReadAllLines(path))
+      {
+        var line = raw.Trim();
+        if (line.Length == 0 || line.StartsWith(";")) continue;
+        if (line.StartsWith("*"))
+        {
+          current = new Linetype { Name = line.Substring(1).Split(',')[0].Trim() };
+          result.Add(current);
+        }
+        else if (current != null && current.SegmentCount == 0 && (line.StartsWith("A,") || line.StartsWith("a,")))
+        {
+          foreach (var item in line.Substring(2).Split(','))
+            if (double.TryParse(item.Trim(), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out double length))
+              current.AppendSegment(length, length >= 0);
+        }
+      }
+      return result.ToArray();
+    }
+
     public override ModelComponentType ComponentType => ModelComponentType.LinePattern;
 
     public int SegmentCount => m_segments.Count;
@@ -58,10 +83,26 @@ namespace Rhino.DocObjects
     }
     public void RemoveTaper() { m_taper = null; }
 
+    List<Geometry.GeometryBase> m_shapes = new List<Geometry.GeometryBase>();
+    /// <summary>True when curves or text are repeated along the pattern.</summary>
+    public bool HasShapes => m_shapes.Count > 0;
+    /// <summary>Adds a copy of a curve or text to repeat along the pattern, placed at the segment's start.</summary>
+    public bool AddShape(Geometry.GeometryBase shape, int segmentIndex)
+    {
+      if (!(shape is Geometry.Curve) && !(shape is Geometry.TextEntity)) return false;
+      m_shapes.Add(shape.Duplicate());
+      return true;
+    }
+    /// <summary>The distance from one shape to the next along the curve.</summary>
+    public double ShapeSpacing { get; set; }
+    /// <summary>The room left in the line around each shape.</summary>
+    public double ShapeGap { get; set; }
+
     public Linetype Duplicate()
     {
       var l = (Linetype)MemberwiseClone();
       l.m_segments = new List<double>(m_segments);
+      l.m_shapes = new List<Geometry.GeometryBase>(m_shapes);
       l.m_taper = m_taper == null ? null : new List<Point2d>(m_taper);
       l.CopyUserStringsFrom(this);
       return l;
@@ -72,6 +113,7 @@ namespace Rhino.DocObjects
       m_taper = other.m_taper == null ? null : new List<Point2d>(other.m_taper);
       Width = other.Width; WidthUnits = other.WidthUnits; LineCapStyle = other.LineCapStyle; LineJoinStyle = other.LineJoinStyle;
       AlwaysModelDistances = other.AlwaysModelDistances;
+      m_shapes = new List<Geometry.GeometryBase>(other.m_shapes); ShapeSpacing = other.ShapeSpacing; ShapeGap = other.ShapeGap;
     }
 
 

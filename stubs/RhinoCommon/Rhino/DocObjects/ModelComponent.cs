@@ -40,6 +40,7 @@ namespace Rhino.DocObjects
       return true;
     }
     public bool SetUserStrings(System.Collections.Specialized.NameValueCollection strings) { return SetUserStrings(strings, true); }
+    public bool SetUserStrings(System.Collections.Generic.IEnumerable<System.Collections.Generic.KeyValuePair<string, string>> strings) { if (strings != null) foreach (var pair in strings) SetUserString(pair.Key, pair.Value); return true; }
     public bool DeleteUserString(string key) { return m_user_strings != null && m_user_strings.Remove(key); }
     public void DeleteAllUserStrings() { m_user_strings?.Clear(); }
     internal void CopyUserStringsFrom(ModelComponent other)
@@ -99,7 +100,6 @@ namespace Rhino.DocObjects
     {
       if (string.IsNullOrEmpty(name)) return false;
       if (char.IsWhiteSpace(name[0]) || char.IsWhiteSpace(name[name.Length - 1])) return false;
-      if (name.Contains("::")) return false;
       foreach (var c in name)
         if (char.IsControl(c) || "()[]{}".IndexOf(c) >= 0) return false;
       return true;

@@ -107,6 +107,7 @@ namespace Rhino.DocObjects
     public void DisableCustomMeshingParameters() { CustomMeshingParameters = null; }
 
     public bool SetUserStrings(NameValueCollection strings) { return SetUserStrings(strings, true); }
+    public bool SetUserStrings(System.Collections.Generic.IEnumerable<System.Collections.Generic.KeyValuePair<string, string>> strings) { if (strings != null) foreach (var pair in strings) SetUserString(pair.Key, pair.Value); return true; }
     public bool SetUserStrings(NameValueCollection strings, bool append)
     {
       if (!append) m_user_strings.Clear();

@@ -180,6 +180,8 @@ namespace Rhino.DocObjects
     public Mesh[] GetMeshes() { return GetMeshes(MeshType.Render); }
     public int MeshCount(MeshType meshType, MeshingParameters parameters) { return GetMeshes(meshType).Length; }
     public int CreateMeshes(MeshType meshType, MeshingParameters parameters, bool ignoreCustomParameters) { return GetMeshes(meshType).Length; }
+    /// <summary>Meshes are made from the geometry on each request and none are kept, so there is nothing to destroy.</summary>
+    public void DestroyMeshes(MeshType meshType) { }
     public bool GripsOn { get; set; }
     /// <summary>The object's grips while they are on (control points of curves, vertices of meshes, points of clouds), else null.</summary>
     public GripObject[] GetGrips()

@@ -5,7 +5,13 @@ namespace Rhino.DocObjects
   {
     readonly Font m_font;
     internal TextRun(string text, Font font) { Text = text; m_font = font; }
+    public TextRun(Font font, double textHeight, double stackScale, System.Drawing.Color color, bool bold, bool italic, bool underline, bool strikethrough, string text)
+    {
+      Text = text ?? string.Empty; m_font = font; TextHeight = textHeight;
+    }
     public string Text { get; }
+    public double TextHeight { get; }
+    public TextRunType RunType { get; set; } = TextRunType.String;
     public bool TryGetFont(out Font font)
     {
       font = m_font;

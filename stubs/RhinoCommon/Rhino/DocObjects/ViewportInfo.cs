@@ -127,7 +127,17 @@ namespace Rhino.DocObjects
     public double FrustumFar => m_far;
     public double FrustumWidth => m_right - m_left;
     public double FrustumHeight => m_top - m_bottom;
-    public double FrustumAspect => FrustumHeight > 0 ? FrustumWidth / FrustumHeight : 0;
+    /// <summary>Width over height of the frustum; setting it keeps the height and centre and changes the width.</summary>
+    public double FrustumAspect
+    {
+      get { return FrustumHeight > 0 ? FrustumWidth / FrustumHeight : 0; }
+      set
+      {
+        if (!(value > 0)) return;
+        double cx = 0.5 * (m_left + m_right), half = 0.5 * value * FrustumHeight;
+        m_left = cx - half; m_right = cx + half;
+      }
+    }
     public Point3d FrustumCenter => m_location + (-CameraZ) * (0.5 * (m_near + m_far)) + CameraX * (0.5 * (m_left + m_right)) * (m_parallel ? 1 : 0.5 * (m_near + m_far) / m_near) + CameraY * (0.5 * (m_bottom + m_top)) * (m_parallel ? 1 : 0.5 * (m_near + m_far) / m_near);
     public bool IsFrustumLeftRightSymmetric => Math.Abs(m_left + m_right) <= RhinoMath.ZeroTolerance * Math.Max(1, Math.Abs(m_right));
     public bool IsFrustumTopBottomSymmetric => Math.Abs(m_bottom + m_top) <= RhinoMath.ZeroTolerance * Math.Max(1, Math.Abs(m_top));

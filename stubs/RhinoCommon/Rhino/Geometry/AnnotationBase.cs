@@ -74,6 +74,17 @@ namespace Rhino.Geometry
     public string PlainTextWithFields => m_text;
     /// <summary>The text in runs: here one run holding the whole text in the annotation's font.</summary>
     public DocObjects.TextRun[] GetTextRuns() { return string.IsNullOrEmpty(m_text) ? new DocObjects.TextRun[0] : new[] { new DocObjects.TextRun(m_text, Font) }; }
+    /// <summary>Sets the text from runs: string and field runs give their text, new lines and paragraphs a line break.</summary>
+    public void SetTextRuns(System.Collections.Generic.IEnumerable<DocObjects.TextRun> runs)
+    {
+      var sb = new StringBuilder();
+      foreach (var run in runs ?? new DocObjects.TextRun[0])
+      {
+        if (run.RunType == DocObjects.TextRunType.NewLine || run.RunType == DocObjects.TextRunType.Paragraph) sb.Append('\n');
+        else if (run.RunType == DocObjects.TextRunType.String || run.RunType == DocObjects.TextRunType.Field) sb.Append(run.Text);
+      }
+      m_text = sb.ToString();
+    }
     /// <summary>The font of the first character: the annotation's font, as the text has one run.</summary>
     public Font FirstCharFont => Font;
     public string TextFormula { get; set; }

@@ -16,6 +16,14 @@ namespace Rhino.Geometry
     public override bool IsPolyline() { return true; }
     public override bool TryGetPolyline(out Polyline polyline) { polyline = new Polyline(new[] { m_line.From, m_line.To }); return true; }
     public Curve EdgeCurve => new LineCurve(m_line);
+    public BrepVertex StartVertex => VertexAt(m_line.From);
+    public BrepVertex EndVertex => VertexAt(m_line.To);
+    BrepVertex VertexAt(Point3d p)
+    {
+      var vertices = Brep.Vertices;
+      for (int i = 0; i < vertices.Count; i++) if (vertices[i].Location.EpsilonEquals(p, 1e-9)) return vertices[i];
+      return null;
+    }
     public Curve DuplicateCurve() { return new LineCurve(m_line); }
     /// <summary>Indices of the faces that hold the edge.</summary>
     public int[] AdjacentFaces()

@@ -14,6 +14,24 @@ namespace Rhino.Geometry
     public BrepFace Face => m_brep.Faces[m_face];
     /// <summary>The loop segment this trim stands for, in the direction of the face loop.</summary>
     internal Line Segment { get { var loop = m_brep.m_faces[m_face]; return new Line(loop[m_segment], loop[(m_segment + 1) % loop.Count]); } }
+    /// <summary>The trim runs along its loop segment, by length.</summary>
+    public Interval Domain => new Interval(0, Segment.Length);
+    /// <summary>The face's (u, v) parameters at the trim parameter, as x and y.</summary>
+    public Point3d PointAt(double t)
+    {
+      var s = Segment;
+      var d = Domain;
+      var p = s.PointAt(d.Length == 0 ? 0 : (t - d.T0) / d.Length);
+      Face.ClosestPoint(p, out double u, out double v);
+      return new Point3d(u, v, 0);
+    }
+    /// <summary>The trim parameter at the edge parameter (both run by length, the trim against the edge when reversed).</summary>
+    public bool GetTrimParameter(double edgeParameter, out double trimParameter)
+    {
+      double length = Segment.Length;
+      trimParameter = IsReversed() ? length - edgeParameter : edgeParameter;
+      return trimParameter >= -RhinoMath.SqrtEpsilon && trimParameter <= length + RhinoMath.SqrtEpsilon;
+    }
     /// <summary>True when the face loop runs against the direction of the trim's edge.</summary>
     public bool IsReversed()
     {

@@ -7,6 +7,8 @@ namespace Rhino.Geometry
     public static implicit operator ControlPoint(Point3d pt) { return new ControlPoint(pt); }
     public ControlPoint(Point3d pt, double weight) { Location = pt; Weight = weight; }
     public ControlPoint(double x, double y, double z) : this(new Point3d(x, y, z)) { }
+    /// <summary>A homogeneous control point: x, y and z are the location multiplied by the weight.</summary>
+    public ControlPoint(double x, double y, double z, double weight) : this(new Point3d(x / weight, y / weight, z / weight), weight) { }
     public Point3d Location { get; set; }
     public double Weight { get; set; }
     public double X => Location.X;

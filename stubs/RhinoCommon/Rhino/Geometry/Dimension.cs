@@ -13,6 +13,16 @@ namespace Rhino.Geometry
 
     /// <summary>The measured value (length, radius or angle in degrees).</summary>
     public abstract double NumericValue { get; }
+
+    /// <summary>The dimension drawn as plain curves: the segments between its defining points, in order.</summary>
+    public GeometryBase[] Explode()
+    {
+      var pts = new System.Collections.Generic.List<Point3d>(AnnotationPoints());
+      var pieces = new System.Collections.Generic.List<GeometryBase>();
+      for (int i = 1; i < pts.Count; i++)
+        if (pts[i - 1].DistanceTo(pts[i]) > RhinoMath.ZeroTolerance) pieces.Add(new LineCurve(pts[i - 1], pts[i]));
+      return pieces.ToArray();
+    }
     public Point2d TextPosition { get; set; }
     public bool UseDefaultTextPoint { get; set; } = true;
     /// <summary>The text the user typed in place of the measured value.</summary>

@@ -47,7 +47,13 @@ namespace Rhino.Geometry
     }
     public void Reverse() { m_t0 = -m_t0; m_t1 = -m_t1; Swap(); }
 
-    public static Interval FromUnion(Interval a, Interval b) { return new Interval(Math.Min(a.Min, b.Min), Math.Max(a.Max, b.Max)); }
+    /// <summary>The interval covering both; an unset interval is empty and adds nothing.</summary>
+    public static Interval FromUnion(Interval a, Interval b)
+    {
+      if (!a.IsValid) return b;
+      if (!b.IsValid) return a;
+      return new Interval(Math.Min(a.Min, b.Min), Math.Max(a.Max, b.Max));
+    }
     public static Interval FromIntersection(Interval a, Interval b)
     {
       double lo = Math.Max(a.Min, b.Min), hi = Math.Min(a.Max, b.Max);

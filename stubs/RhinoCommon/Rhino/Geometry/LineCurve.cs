@@ -16,6 +16,11 @@ namespace Rhino.Geometry
     public override bool IsValid => base.IsValid && m_line.IsValid;
     internal override Point3d Evaluate(double t) { return m_line.PointAt(Domain.NormalizedParameterAt(t)); }
     public override double GetLength() { return m_line.Length; }
+    public override bool ClosestPoint(Point3d testPoint, out double t)
+    {
+      t = Domain.ParameterAt(Math.Max(0, Math.Min(1, m_line.ClosestParameter(testPoint))));
+      return true;
+    }
     public override bool IsLinear(double tolerance) { return true; }
     public override bool IsPolyline() { return true; }
     public override bool TryGetPolyline(out Polyline polyline) { polyline = new Polyline(new[] { m_line.From, m_line.To }); return true; }

@@ -209,6 +209,27 @@ namespace Rhino.Geometry
       return pieces.ToArray();
     }
 
+    /// <summary>Pieces whose faces share vertices (by index): unwelded edges, whose ends are separate vertices, part them.</summary>
+    public Mesh[] ExplodeAtUnweldedEdges()
+    {
+      var parent = Enumerable.Range(0, m_faces.Count).ToArray();
+      int Find(int x) { while (parent[x] != x) x = parent[x] = parent[parent[x]]; return x; }
+      var byVertex = new Dictionary<int, int>();
+      for (int fi = 0; fi < m_faces.Count; fi++)
+        foreach (var v in m_faces[fi].Indices())
+        {
+          if (byVertex.TryGetValue(v, out int other)) parent[Find(fi)] = Find(other); else byVertex[v] = fi;
+        }
+      var pieces = new List<Mesh>();
+      foreach (var g in Enumerable.Range(0, m_faces.Count).GroupBy(Find))
+      {
+        var m = new Mesh { m_vertices = new List<Point3d>(m_vertices), m_faces = g.Select(i => m_faces[i]).ToList() };
+        m.Compact();
+        pieces.Add(m);
+      }
+      return pieces.ToArray();
+    }
+
     /// <summary>Collapses each face whose measure is within the limits to its centre; returns the count.</summary>
     internal int CollapseFaces(Func<int, double> measure, double lessThan, double greaterThan)
     {
@@ -397,6 +418,14 @@ namespace Rhino.Geometry
     {
       var mp = ClosestMeshPoint(testPoint, maxDistance);
       pointOnMesh = mp?.Point ?? Point3d.Unset;
+      return mp?.FaceIndex ?? -1;
+    }
+    /// <summary>The closest point and the normal there; the index of its face, or -1 when none lies within maxDistance (0: no limit).</summary>
+    public int ClosestPoint(Point3d testPoint, out Point3d pointOnMesh, out Vector3d normalAtPoint, double maxDistance)
+    {
+      var mp = ClosestMeshPoint(testPoint, maxDistance);
+      pointOnMesh = mp?.Point ?? Point3d.Unset;
+      normalAtPoint = mp == null ? Vector3d.Unset : NormalAt(mp);
       return mp?.FaceIndex ?? -1;
     }
     /// <summary>The normal at a point of a face: the blended vertex normals, else the face normal.</summary>

@@ -4,7 +4,11 @@ namespace Rhino.Geometry
   public class MeshingParameters : System.IDisposable
   {
     public MeshingParameters() { }
-    public MeshingParameters(MeshingParameters source) { if (source != null) foreach (var k in s_keys) GetType().GetProperty(k).SetValue(this, GetType().GetProperty(k).GetValue(source)); }
+    SubDDisplayParameters m_subd_display = new SubDDisplayParameters();
+    /// <summary>A copy of the subdivision display settings these meshing settings carry.</summary>
+    public SubDDisplayParameters SubDDisplayParameters() { return m_subd_display.Duplicate(); }
+    public void SetSubDDisplayParameters(SubDDisplayParameters value) { if (value != null) m_subd_display = value.Duplicate(); }
+    public MeshingParameters(MeshingParameters source) { if (source != null) foreach (var k in s_keys) GetType().GetProperty(k).SetValue(this, GetType().GetProperty(k).GetValue(source)); if (source != null) m_subd_display = source.m_subd_display.Duplicate(); }
     public static bool operator ==(MeshingParameters a, MeshingParameters b)
     {
       if (ReferenceEquals(a, b)) return true;

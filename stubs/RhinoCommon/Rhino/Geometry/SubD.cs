@@ -8,6 +8,8 @@ namespace Rhino.Geometry
   public class SubD : GeometryBase
   {
     internal Mesh m_net;
+    /// <summary>The faces' own colours, by face index.</summary>
+    internal System.Collections.Generic.Dictionary<int, System.Drawing.Color> m_face_colors = new System.Collections.Generic.Dictionary<int, System.Drawing.Color>();
 
     public SubD() { }
 
@@ -86,8 +88,34 @@ namespace Rhino.Geometry
       if (m_net == null) return false;
       int face = m_net.ClosestPoint(point, out closestPoint, maximumDistance);
       if (face < 0) return false;
-      sdComponentParameter = new SubDComponentParameter(new ComponentIndex(ComponentIndexType.SubdFace, face));
+      sdComponentParameter = new SubDComponentParameter(new ComponentIndex(ComponentIndexType.SubdFace, face)) { m_point = closestPoint };
       return true;
+    }
+    /// <summary>ClosestPoint for each point in turn; a point with none within maximumDistance gets Unset.</summary>
+    public void ClosestPoints(IEnumerable<Point3d> points, out Point3d[] closestPoints, out SubDComponentParameter[] sdComponentParameters, double maximumDistance)
+    {
+      var cps = new List<Point3d>(); var pars = new List<SubDComponentParameter>();
+      foreach (var p in points)
+      {
+        if (!ClosestPoint(p, out var cp, out var par, maximumDistance)) { cp = Point3d.Unset; par = SubDComponentParameter.Unset; }
+        cps.Add(cp); pars.Add(par);
+      }
+      closestPoints = cps.ToArray(); sdComponentParameters = pars.ToArray();
+    }
+    /// <summary>The point a component parameter stands for (on the control net); false when it is unset.</summary>
+    public bool Evaluate(SubDComponentParameter parameter, out Point3d point)
+    {
+      point = parameter.IsSet ? parameter.m_point : Point3d.Unset;
+      return parameter.IsSet && point.IsValid;
+    }
+    /// <summary>The point and the normal of the control net face there.</summary>
+    public bool Evaluate(SubDComponentParameter parameter, out Point3d point, out Vector3d normal)
+    {
+      normal = Vector3d.Unset;
+      if (!Evaluate(parameter, out point) || m_net == null || parameter.ComponentIndex.ComponentIndexType != ComponentIndexType.SubdFace) return false;
+      m_net.FaceNormals.ComputeFaceNormals();
+      normal = new Vector3d(m_net.FaceNormals[parameter.ComponentIndex.Index]);
+      return normal.Unitize();
     }
 
     internal override IEnumerable<Point3d> DefiningPoints()
@@ -96,6 +124,6 @@ namespace Rhino.Geometry
       for (int i = 0; i < m_net.Vertices.Count; i++) yield return m_net.Vertices.Point3dAt(i);
     }
     internal override void ApplyTransform(Transform xform) { m_net?.Transform(xform); }
-    internal override GeometryBase DuplicateShallowCopy() { var s = (SubD)base.DuplicateShallowCopy(); s.m_net = (Mesh)m_net?.Duplicate(); return s; }
+    internal override GeometryBase DuplicateShallowCopy() { var s = (SubD)base.DuplicateShallowCopy(); s.m_net = (Mesh)m_net?.Duplicate(); s.m_face_colors = new System.Collections.Generic.Dictionary<int, System.Drawing.Color>(m_face_colors); return s; }
   }
 }

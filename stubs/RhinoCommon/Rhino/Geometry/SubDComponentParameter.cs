@@ -5,5 +5,9 @@ namespace Rhino.Geometry
   {
     public SubDComponentParameter(ComponentIndex componentIndex) { ComponentIndex = componentIndex; }
     public ComponentIndex ComponentIndex { get; }
+    /// <summary>The point on the control net the parameter was found at.</summary>
+    internal Point3d m_point;
+    public static SubDComponentParameter Unset => new SubDComponentParameter(ComponentIndex.Unset) { m_point = Point3d.Unset };
+    public bool IsSet => ComponentIndex.ComponentIndexType != ComponentIndexType.InvalidType;
   }
 }

@@ -3,7 +3,7 @@ using System;
 
 namespace Rhino.Geometry
 {
-  public class SubDDisplayParameters
+  public class SubDDisplayParameters : IDisposable
   {
     /// <summary>The display mesh densities: each step divides the faces once more.</summary>
     public enum Density : uint
@@ -23,6 +23,17 @@ namespace Rhino.Geometry
       return Math.Max((uint)Density.ExtraCoarse, Math.Min((uint)Density.MaximumDensity, displayDensity));
     }
 
-    public uint DisplayDensity { get; set; } = (uint)Density.Medium;
+    uint m_density = (uint)Density.Medium;
+    /// <summary>The density used for the given subdivision object (the same for every object here).</summary>
+    public uint DisplayDensity(SubD subd) { return m_density; }
+    /// <summary>True when the density counts divisions per face regardless of the object's face count.</summary>
+    public bool DisplayDensityIsAbsolute { get; private set; }
+    public void SetAdaptiveDisplayDensity(uint adaptiveDisplayDensity) { m_density = ClampDisplayDensity(adaptiveDisplayDensity); DisplayDensityIsAbsolute = false; }
+    public void SetAbsoluteDisplayDensity(uint absoluteDisplayDensity) { m_density = ClampDisplayDensity(absoluteDisplayDensity); DisplayDensityIsAbsolute = true; }
+    public static SubDDisplayParameters CreateFromDisplayDensity(uint adaptiveSubDDisplayDensity) { var p = new SubDDisplayParameters(); p.SetAdaptiveDisplayDensity(adaptiveSubDDisplayDensity); return p; }
+    public static SubDDisplayParameters CreateFromAbsoluteDisplayDensity(uint absoluteSubDDisplayDensity) { var p = new SubDDisplayParameters(); p.SetAbsoluteDisplayDensity(absoluteSubDDisplayDensity); return p; }
+    public SubDComponentLocation MeshLocation { get; set; } = SubDComponentLocation.Surface;
+    internal SubDDisplayParameters Duplicate() { return (SubDDisplayParameters)MemberwiseClone(); }
+    public void Dispose() { }
   }
 }

@@ -13,6 +13,10 @@ namespace Rhino.Input
   {
     static int s_in_get;
     public static bool InGet(RhinoDoc doc) { return s_in_get > 0; }
+    /// <summary>How many point and object picks are waiting for input now.</summary>
+    internal static int s_in_get_point, s_in_get_object;
+    public static bool InGetPoint(RhinoDoc doc) { return s_in_get_point > 0; }
+    public static bool InGetObject(RhinoDoc doc) { return s_in_get_object > 0; }
 
     /// <summary>An option name from any text: letters, digits and underscores, starting with a letter.</summary>
     public static string StringToCommandOptionName(string stringToConvert)

@@ -37,6 +37,22 @@ namespace Rhino.Render
     }
 
     /// <summary>An evaluator of the texture's colours: an image texture is sampled from its file (repeating, nearest pixel); other textures have none.</summary>
+    /// <summary>Fills the bitmap with the texture's colours over the unit square (v upwards); textures without an evaluator leave it as it is.</summary>
+    public void GenerateTextureSimulation(ref System.Drawing.Bitmap bitmap, TextureEvaluatorFlags ef)
+    {
+      if (bitmap == null) return;
+      using (var evaluator = CreateEvaluator(ef))
+      {
+        if (evaluator == null) return;
+        int w = bitmap.Width, h = bitmap.Height;
+        for (int y = 0; y < h; y++)
+          for (int x = 0; x < w; x++)
+          {
+            var c = evaluator.GetColor(new Geometry.Point3d((x + 0.5) / w, 1.0 - (y + 0.5) / h, 0), Geometry.Vector3d.Zero, Geometry.Vector3d.Zero);
+            bitmap.SetPixel(x, y, c.AsSystemColor());
+          }
+      }
+    }
     public virtual TextureEvaluator CreateEvaluator(TextureEvaluatorFlags evaluatorFlags)
     {
       var file = Filename;

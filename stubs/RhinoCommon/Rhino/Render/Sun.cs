@@ -12,6 +12,16 @@ namespace Rhino.Render
 
     public Sun() { }
 
+    /// <summary>
+    /// The place of this computer. No location service is reachable here: answers false with
+    /// latitude and longitude 0.
+    /// </summary>
+    public static bool Here(out double latitude, out double longitude)
+    {
+      latitude = 0; longitude = 0;
+      return false;
+    }
+
     public bool Enabled { get; set; }
     public bool ManualControlOn { get; set; }
     public Accuracies Accuracy { get; set; }

@@ -37,8 +37,9 @@ namespace Rhino.UI
       RegisterPanel(plugIn, panelType, caption, (System.Drawing.Icon)null, panelType1);
     }
     public static void RegisterPanel(PlugIns.PlugIn plugIn, Type panelType, string caption, System.Drawing.Icon icon, string svgResourceId) { RegisterPanel(plugIn, panelType, caption, icon, PanelType.PerDoc); }
-    public static void RegisterPanel(PlugIns.PlugIn plugIn, Type panelType, string caption, System.Drawing.Icon icon, string svgResourceId, PanelType panelType1) { RegisterPanel(plugIn, panelType, caption, icon, panelType1); }
 
+    /// <summary>The Eto style name of the host's dock panels.</summary>
+    public static string EtoPanelStyleName => "RhinoPanelStyle";
     public static bool IsPanelRegistered(Guid panelId) { return s_panels.ContainsKey(panelId); }
     public static string GetCaption(Guid panelId) { return s_panels.TryGetValue(panelId, out var r) ? r.Caption : null; }
     public static Guid[] GetOpenPanelIds() { return s_panels.Where(kv => kv.Value.Visible.Count > 0).Select(kv => kv.Key).ToArray(); }

@@ -13,6 +13,13 @@ namespace Rhino.UI
       PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(propertyName));
     }
     protected void OnPropertyChanged([CallerMemberName] string propertyName = null) { RaisePropertyChanged(propertyName); }
+    /// <summary>Raises the change of the property the expression reads (() => Property).</summary>
+    protected void RaisePropertyChanged<T>(System.Linq.Expressions.Expression<System.Func<T>> propertyExpression)
+    {
+      RaisePropertyChanged((propertyExpression.Body as System.Linq.Expressions.MemberExpression)?.Member.Name);
+    }
+    /// <summary>Raises the change of a property whose new value was refused, so bound controls read the kept value back.</summary>
+    protected void RaiseInvalidPropertyValue([CallerMemberName] string propertyName = null) { RaisePropertyChanged(propertyName); }
     protected bool SetProperty<T>(T value, ref T field, [CallerMemberName] string propertyName = null)
     {
       if (EqualityComparer<T>.Default.Equals(field, value)) return false;

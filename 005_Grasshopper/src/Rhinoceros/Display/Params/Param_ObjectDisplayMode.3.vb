@@ -98,7 +98,7 @@ Namespace Grasshopper.Rhinoceros.Display.Params
 
       ' The list edits persistent data, so it is offered only with no sources connected and an
       ' open document.
-      If SourceCount = 0 AndAlso ActiveRhinoDoc IsNot Nothing Then
+      If SourceCount = 0 AndAlso Instances.ActiveRhinoDoc IsNot Nothing Then
 
         Dim item As New ToolStripMenuItem($"Set {"Display Modes"}")
         Dim listBox = New ListBox With {
@@ -132,7 +132,7 @@ Namespace Grasshopper.Rhinoceros.Display.Params
       ' "By view" is always the first entry.
       listBox.Items.Add(ModelDisplayMode.ByView)
 
-      Dim doc = ActiveRhinoDoc
+      Dim doc = Instances.ActiveRhinoDoc
       Dim modes As DisplayModeDescription() = DisplayModeDescription.GetDisplayModes()
       For Each mode As DisplayModeDescription In modes
         ' Only display modes that allow per-object assignment are listed.

@@ -8,7 +8,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Windows.Forms;
 
-using Grasshopper.My.Resources;
+using My.Resources;
 
 namespace IOComponents.Rhinoceros.Cache.Params
 {

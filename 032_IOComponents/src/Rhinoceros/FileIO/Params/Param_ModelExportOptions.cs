@@ -15,7 +15,7 @@ namespace IOComponents.Rhinoceros.FileIO.Params
 
         public override GH_Exposure Exposure => GH_Exposure.hidden;
 
-        protected override Bitmap Icon => Grasshopper.My.Resources.Res_ObjectIcons.Param_Generic_24x24;
+        protected override Bitmap Icon => My.Resources.Res_ObjectIcons.Param_Generic_24x24;
 
         public Param_ModelExportOptions() : base(
             "Export Options",

@@ -243,6 +243,13 @@ namespace Rhino.DocObjects.Tables
       return true;
     }
     public bool Replace(ObjRef objref, GeometryBase geometry) { return objref != null && Replace(objref.ObjectId, geometry); }
+    /// <summary>A locked object is replaced only when ignoreModes is set.</summary>
+    public bool Replace(Guid objectId, GeometryBase geometry, bool ignoreModes)
+    {
+      var old = FindId(objectId);
+      if (!ignoreModes && old != null && old.IsLocked) return false;
+      return Replace(objectId, geometry);
+    }
     /// <summary>Commits an object changed in place, or puts another object's geometry in its place.</summary>
     public bool Replace(ObjRef objref, RhinoObject newObject)
     {

@@ -88,6 +88,12 @@ namespace Rhino.Input.Custom
     public GetResult Get() { return GetMultiple(1, 1); }
     public GetResult GetMultiple(int minimumNumber, int maximumNumber)
     {
+      RhinoGet.s_in_get_object++;
+      try { return GetMultipleCore(minimumNumber, maximumNumber); }
+      finally { RhinoGet.s_in_get_object--; }
+    }
+    GetResult GetMultipleCore(int minimumNumber, int maximumNumber)
+    {
       var doc = RhinoDoc.ActiveDoc;
       m_picked.Clear();
       m_was_preselected = false;

@@ -80,7 +80,7 @@ namespace Rhino.Input.Custom
     }
 
     public GetResult Get() { return Get(false); }
-    public GetResult Get(bool onMouseUp) { return Read(ParsePoint); }
+    public GetResult Get(bool onMouseUp) { RhinoGet.s_in_get_point++; try { return Read(ParsePoint); } finally { RhinoGet.s_in_get_point--; } }
     public GetResult Get(bool onMouseUp, bool get2DPoint) { return Get(onMouseUp); }
   }
 }

@@ -17,6 +17,11 @@ namespace Rhino.UI.Controls
     public NumericUpDownWithUnitParsingUpdateMode ValueUpdateMode { get; set; } = NumericUpDownWithUnitParsingUpdateMode.OnValid;
     public bool IsValid => !double.IsNaN(Value);
     public UnitSystem UnitSystem { get; set; } = UnitSystem.None;
+    /// <summary>Raised when typing in the box is done (the box loses the focus).</summary>
+    public event EventHandler TextChangingDone;
+    /// <summary>Raised when a step of the stepper is done.</summary>
+    public event EventHandler SteppingDone;
+    protected override void OnLostFocus(EventArgs e) { base.OnLostFocus(e); TextChangingDone?.Invoke(this, EventArgs.Empty); }
     public void UseViewModelUnits(ViewModel viewModel) { if (viewModel != null) UnitSystem = viewModel.UnitSystem; }
   }
 }

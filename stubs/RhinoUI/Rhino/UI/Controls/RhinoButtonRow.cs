@@ -27,6 +27,7 @@ namespace Rhino.UI.Controls
       return b;
     }
     public Button AddButton(string text) { return AddButton(text, null); }
+    public void AddButton(Button button) { m_stack.Items.Add(button); }
     public void AddControl(Control control) { m_stack.Items.Add(control); }
   }
 }

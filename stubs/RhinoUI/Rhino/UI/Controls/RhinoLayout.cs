@@ -44,6 +44,8 @@ namespace Rhino.UI.Controls
     public static Label NewLabelSeparator(string text) { return new Label { Text = text }; }
     public static Label NewLabelSeparator(string text, WrapMode wrap) { return new Label { Text = text, Wrap = wrap }; }
     public static TableRow LabelRow(string label, Control control) { return new TableRow(NewLabel(label), control); }
+    /// <summary>The label and the control, the control's cell taking the spare width when scaleControl.</summary>
+    public static TableRow LabelRow(string label, Control control, bool scaleControl) { return new TableRow(NewLabel(label), new TableCell(control, scaleControl)); }
     public static TableLayout LabelTableLayout(string label, Control control) { return new TableLayout(LabelRow(label, control)); }
     public static Button NewFileOpenImageButton() { return new Button { Text = "..." }; }
     public static NumericUpDownByOrderOfMagnitude NewNumericUpDownByOrderOfMagnitude(double value, bool snapForSizingMode)

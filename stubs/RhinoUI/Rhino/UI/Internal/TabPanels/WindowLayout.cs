@@ -14,7 +14,14 @@ namespace Rhino.UI.Internal.TabPanels
     public Guid Id { get; } = Guid.NewGuid();
     public string Name { get; }
     /// <summary>The layout as its file holds it.</summary>
-    public string Content { get; }
+    public string Content { get; private set; }
+
+    /// <summary>Stores the main window's arrangement now (the current layout's) as this layout's.</summary>
+    public bool WriteCurrentLayout(RhinoDoc doc)
+    {
+      Content = WindowLayouts.CurrentContent;
+      return true;
+    }
 
     /// <summary>Makes this the layout of the main window (the window is not drawn, so it only becomes the current one).</summary>
     public bool Restore(RhinoDoc doc, Eto.Forms.Window parent, bool quiet)

@@ -1,0 +1,8 @@
+// Stand-in for the host's centre mark document object.
+namespace Rhino.DocObjects
+{
+  public class CentermarkObject : DimensionObject
+  {
+    internal CentermarkObject() { }
+  }
+}

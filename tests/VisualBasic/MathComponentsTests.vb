@@ -1,0 +1,139 @@
+Imports System.Drawing
+Imports Grasshopper.Kernel
+Imports Grasshopper.Kernel.Types
+
+''' <summary>
+''' The math components of parts 011 and 027 (MathComponents.gha): the component server loads the
+''' library from the folder of Grasshopper.dll, each component is placed in a document with its
+''' inputs wired to parameters that hold the values, the document is solved, and the outputs are
+''' read back.
+''' </summary>
+Public Class MathComponentsTests
+
+
+  ''' <summary>
+  ''' Places the component with this id in a new document, wires each input to a parameter that
+  ''' holds the given value (an array gives a list), and solves the document.
+  ''' </summary>
+  Private Shared Function Solve(ByVal id As String, ParamArray inputs As Object()) As IGH_Component
+    Dim component As IGH_Component = TryCast(Grasshopper.Instances.ComponentServer.EmitObject(New Guid(id)), IGH_Component)
+    Assert.NotNull(component)
+    ' The editor enables a document when it shows it; only an enabled document solves.
+    Dim document As New GH_Document() With {.Enabled = True}
+    document.AddObject(component, False)
+    For i As Integer = 0 To inputs.Length - 1
+      If inputs(i) Is Nothing Then Continue For
+      Dim source As New Parameters.Param_GenericObject()
+      If TypeOf inputs(i) Is Array Then
+        source.SetPersistentData(DirectCast(inputs(i), Object()))
+      Else
+        source.SetPersistentData(New Object() {inputs(i)})
+      End If
+      document.AddObject(source, False)
+      component.Params.Input(i).AddSource(source)
+    Next
+    document.NewSolution(False)
+    Return component
+  End Function
+
+  ''' <summary>The items of an output, as their plain values.</summary>
+  Private Shared Function Values(ByVal component As IGH_Component, ByVal output As Integer) As List(Of Object)
+    Return component.Params.Output(output).VolatileData.AllData(True).Select(Function(g As IGH_Goo) g.ScriptVariable()).ToList()
+  End Function
+
+  Private Shared Function Strings(ParamArray texts As String()) As Object()
+    Return texts.Select(Function(t) CObj(New GH_String(t))).ToArray()
+  End Function
+
+  Private Shared Function Messages(ByVal component As IGH_Component, ByVal level As GH_RuntimeMessageLevel) As String
+    Return String.Join("|", component.RuntimeMessages(level))
+  End Function
+
+  <Fact>
+  Public Sub SequencesAndListsGiveSeriesAndItems()
+    ' Series: start 2, step 0.5, count 4.
+    Dim series As IGH_Component = Solve("{E64C5FB1-845C-4ab1-8911-5F338516BA67}", New GH_Number(2.0), New GH_Number(0.5), New GH_Integer(4))
+    Assert.Equal(New Object() {2.0, 2.5, 3.0, 3.5}, Values(series, 0).ToArray())
+
+    ' List Item wraps index 5 into a list of three: item 2.
+    Dim item As IGH_Component = Solve("{285DDD8A-5398-4a3e-B3C2-361025711A51}", Strings("a", "b", "c"), New GH_Integer(5), New GH_Boolean(True))
+    Assert.Equal(New Object() {"c"}, Values(item, 0).ToArray())
+    ' Without wrapping the same index is out of range: a warning and no item.
+    Dim outOfRange As IGH_Component = Solve("{285DDD8A-5398-4a3e-B3C2-361025711A51}", Strings("a", "b", "c"), New GH_Integer(5), New GH_Boolean(False))
+    Assert.Empty(Values(outOfRange, 0))
+    Assert.Contains("index too high", Messages(outOfRange, GH_RuntimeMessageLevel.Warning))
+  End Sub
+
+  <Fact>
+  Public Sub OperatorsWorkOnNumbersPointsAndExpressions()
+    Dim add As IGH_Component = Solve("{D18DB32B-7099-4eea-85C4-8BA675EE8EC3}", New GH_Integer(2), New GH_Number(3.5))
+    Assert.Equal(New Object() {5.5}, Values(add, 0).ToArray())
+    ' Text is evaluated as an expression first.
+    Dim text As IGH_Component = Solve("{D18DB32B-7099-4eea-85C4-8BA675EE8EC3}", New GH_String("2*3"), New GH_Integer(1))
+    Assert.Equal(7.0, CDbl(Values(text, 0).Single()))
+    ' A complex number and a point cannot be added: an error and no result.
+    Dim mixed As IGH_Component = Solve("{D18DB32B-7099-4eea-85C4-8BA675EE8EC3}", New GH_ComplexNumber(New Complex(1, 1)), New GH_Point(New Rhino.Geometry.Point3d(1, 2, 3)))
+    Assert.Empty(Values(mixed, 0))
+    Assert.Contains("not defined for [Complex] and [Point]", Messages(mixed, GH_RuntimeMessageLevel.Error))
+  End Sub
+
+  <Fact>
+  Public Sub FunctionsMapEveryKindOfValue()
+    ' Cosine of a point maps each coordinate.
+    Dim cosine As IGH_Component = Solve("{D2D2A900-780C-4d58-9A35-1F9D8D35DF6F}", New GH_Point(New Rhino.Geometry.Point3d(0, Math.PI, 0)))
+    Dim p As Rhino.Geometry.Point3d = CType(Values(cosine, 0).Single(), Rhino.Geometry.Point3d)
+    Assert.Equal(1.0, p.X, 12) : Assert.Equal(-1.0, p.Y, 12) : Assert.Equal(1.0, p.Z, 12)
+    ' One over zero: an error, and infinity as the result.
+    Dim oneOver As IGH_Component = Solve("{797D922F-3A1D-46fe-9155-358B009B5997}", New GH_Number(0.0))
+    Assert.Contains("Division by zero", Messages(oneOver, GH_RuntimeMessageLevel.Error))
+    ' Log10 of 1000 is 3; of a negative number NaN, so no output.
+    Assert.Equal(3.0, CDbl(Values(Solve("{D0787F37-D976-48c9-A4B0-29D6C4059CF3}", New GH_Number(1000.0)), 0).Single()), 12)
+    Assert.Empty(Values(Solve("{D0787F37-D976-48c9-A4B0-29D6C4059CF3}", New GH_Number(-1.0)), 0))
+  End Sub
+
+  <Fact>
+  Public Sub EquationsEvaluateTheirExpression()
+    ' F(x) with "x^2+1" at x = 3.
+    Dim f As IGH_Component = Solve("{0B7D1129-7B88-4322-AAD3-56FD1036A8F6}", New GH_String("x^2+1"), New GH_Number(3.0))
+    Assert.Equal(10.0, CDbl(Values(f, 0).Single()), 12)
+    ' An expression that does not parse gives an error and no result.
+    Dim bad As IGH_Component = Solve("{0B7D1129-7B88-4322-AAD3-56FD1036A8F6}", New GH_String("x+*"), New GH_Number(3.0))
+    Assert.Empty(Values(bad, 0))
+    Assert.NotEmpty(bad.RuntimeMessages(GH_RuntimeMessageLevel.Error))
+  End Sub
+
+  <Fact>
+  Public Sub DomainsAndRemapping()
+    Dim domain As IGH_Component = Solve("{D1A28E95-CF96-4936-BF34-8BF142D731BF}", New GH_Number(10.0), New GH_Number(2.0))
+    Dim i As Rhino.Geometry.Interval = CType(Values(domain, 0).Single(), Rhino.Geometry.Interval)
+    Assert.Equal(10.0, i.T0) : Assert.Equal(2.0, i.T1)
+    ' 5 in [0,10] remapped to [100,200] is 150.
+    Dim remap As IGH_Component = Solve("{FA314286-867B-41fa-A7F6-3F474197BB81}", New GH_Number(5.0), New GH_Interval(New Rhino.Geometry.Interval(0, 10)), New GH_Interval(New Rhino.Geometry.Interval(100, 200)))
+    Assert.Equal(150.0, CDbl(Values(remap, 0).Single()), 12)
+  End Sub
+
+  <Fact>
+  Public Sub BooleansColoursComplexAndMatrices()
+    Assert.Equal(New Object() {False}, Values(Solve("{28F35E12-CD50-4bce-B036-695C2A3D04DA}", New GH_Boolean(True), New GH_Boolean(False)), 0).ToArray())
+    Dim colour As Color = CType(Values(Solve("{49D2E200-B34E-4e1c-82A3-07FEB4CB9378}", New GH_Integer(255), New GH_Integer(10), New GH_Integer(20), New GH_Integer(30)), 0).Single(), Color)
+    Assert.Equal(Color.FromArgb(255, 10, 20, 30).ToArgb(), colour.ToArgb())
+    ' Complex 1+2i, and its square (1+2i)² = -3+4i
+    Dim z As Complex = CType(Values(Solve("{63D12974-2915-4ccf-AC26-5D566C3BAC92}", New GH_Number(1.0), New GH_Number(2.0)), 0).Single(), Complex)
+    Assert.Equal(2.0, z.Imaginary)
+    Dim square As IGH_Component = Solve("{0B0F1203-2EA8-4250-A45A-CCA7AD2E5B76}", New GH_ComplexNumber(z))
+    Dim c As Complex = CType(Values(square, 0).Single(), Complex)
+    Assert.Equal(-3.0, c.Real, 12) : Assert.Equal(4.0, c.Imaginary, 12)
+    ' A 2x2 matrix of four values.
+    Dim matrix As IGH_Component = Solve("{54AC80CF-74F3-43f7-834C-0E3FE94632C6}", New GH_Integer(2), New GH_Integer(2), New Object() {New GH_Number(1.0), New GH_Number(2.0), New GH_Number(3.0), New GH_Number(4.0)})
+    Dim m As Rhino.Geometry.Matrix = CType(Values(matrix, 0).Single(), Rhino.Geometry.Matrix)
+    Assert.Equal(3.0, m(1, 0))
+  End Sub
+
+  <Fact>
+  Public Sub SetsAndStrings()
+    Dim setMap As IGH_Component = Solve("{2CB4BF85-A282-464c-B42C-8E735D2A0A74}", New Object() {Strings("a", "b", "a", "c")})
+    Assert.Equal(New Object() {"a", "b", "c"}, Values(setMap, 0).ToArray())
+    Assert.Equal(New Object() {"ab"}, Values(Solve("{01CBD6E3-CCBE-4c24-BAEB-46E10553E18B}", New GH_String("a"), New GH_String("b")), 0).ToArray())
+    Assert.Equal(New Object() {"x", "y", "z"}, Values(Solve("{04887D01-504C-480e-B2A2-01EA19CC5922}", New GH_String("x,y,z"), New GH_String(",")), 0).ToArray())
+  End Sub
+End Class

@@ -1,0 +1,22 @@
+Imports Grasshopper.Kernel
+Imports Grasshopper.Kernel.Types
+
+''' <summary>
+''' The script components of part 009 (ScriptComponents.gha): the Python component runs the code of
+''' its input through the script runtime and gives the script's variable i.
+''' </summary>
+Public Class ScriptComponentsTests
+
+
+  <Fact>
+  Public Sub PythonComponentRunsItsCode()
+    Dim component As IGH_Component = TryCast(Grasshopper.Instances.ComponentServer.EmitObject(New Guid("{5A144BC3-1C2C-469e-A3A9-0C3C5B68C2C6}")), IGH_Component)
+    Assert.NotNull(component)
+    ' The editor enables a document when it shows it; only an enabled document solves.
+    Dim document As New GH_Document() With {.Enabled = True}
+    document.AddObject(component, False)
+    DirectCast(component.Params.Input(0), Parameters.Param_String).PersistentData.Append(New GH_String("i = 6 * 7"))
+    document.NewSolution(False)
+    Assert.Equal(42, CInt(component.Params.Output(0).VolatileData.AllData(True).Single().ScriptVariable()))
+  End Sub
+End Class

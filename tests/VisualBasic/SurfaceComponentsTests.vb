@@ -1,0 +1,155 @@
+Imports System.Windows.Forms
+Imports Grasshopper.Kernel
+Imports Grasshopper.Kernel.Types
+Imports Rhino.Geometry
+
+''' <summary>
+''' The surface components of part 030 (SurfaceComponents.gha and SurfaceComponents.CSharp.gha):
+''' the component server loads both libraries from the folder of Grasshopper.dll, each component is
+''' placed in a document with its inputs wired to parameters holding the values, the document is
+''' solved and the outputs are read back.
+''' </summary>
+Public Class SurfaceComponentsTests
+
+
+  Private Shared Function Place(ByVal id As String, ByVal document As GH_Document, ParamArray inputs As Object()) As IGH_Component
+    Dim component As IGH_Component = TryCast(Grasshopper.Instances.ComponentServer.EmitObject(New Guid(id)), IGH_Component)
+    Assert.NotNull(component)
+    document.AddObject(component, False)
+    For i As Integer = 0 To inputs.Length - 1
+      If inputs(i) Is Nothing Then Continue For
+      Dim source As New Parameters.Param_GenericObject()
+      source.SetPersistentData(If(TypeOf inputs(i) Is Object(), DirectCast(inputs(i), Object()), New Object() {inputs(i)}))
+      document.AddObject(source, False)
+      component.Params.Input(i).AddSource(source)
+    Next
+    Return component
+  End Function
+
+  Private Shared Function Solve(ByVal id As String, ParamArray inputs As Object()) As IGH_Component
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim component As IGH_Component = Place(id, document, inputs)
+    document.NewSolution(False)
+    Return component
+  End Function
+
+  Private Shared Function Values(ByVal component As IGH_Component, ByVal output As Integer) As List(Of Object)
+    Return component.Params.Output(output).VolatileData.AllData(True).Select(Function(g As IGH_Goo) g.ScriptVariable()).ToList()
+  End Function
+
+  Private Shared Function Messages(ByVal component As IGH_Component, ByVal level As GH_RuntimeMessageLevel) As String
+    Return String.Join("|", component.RuntimeMessages(level))
+  End Function
+
+  Private Shared Function BoxBrep() As GH_Brep
+    Return New GH_Brep(Brep.CreateFromBox(New Box(Plane.WorldXY, New Interval(0, 2), New Interval(0, 3), New Interval(0, 4))))
+  End Function
+
+  Private Shared Function Pt(ByVal x As Double, ByVal y As Double, ByVal z As Double) As GH_Point
+    Return New GH_Point(New Point3d(x, y, z))
+  End Function
+
+  <Fact>
+  Public Sub PrimitivesAreBuiltFromTheirInputs()
+    ' Box 2Pt with the corners given in reverse order still gives the 2 x 3 x 4 box.
+    Dim box As Box = CType(Values(Solve("{2A43EF96-8F87-4892-8B94-237A47E8D3CF}", Pt(2, 3, 4), Pt(0, 0, 0)), 0).Single(), Box)
+    Assert.Equal(24.0, box.Volume, 9)
+    Assert.Equal(0.0, box.X.Min, 9) : Assert.Equal(3.0, box.Y.Max, 9)
+    ' Plane Srf of 5 x 2 gives an area of 10; a zero size warns and gives nothing.
+    Dim plane As New GH_Plane(Rhino.Geometry.Plane.WorldXY)
+    Dim srf As IGH_Component = Solve("{439A55A5-2F9E-4f66-9DE2-32F24FEC2EF5}", plane, New GH_Interval(New Interval(0, 5)), New GH_Interval(New Interval(0, 2)))
+    Dim surface As Brep = CType(Values(srf, 0).Single(), Brep)
+    Assert.Equal(10.0, AreaMassProperties.Compute(surface).Area, 9)
+    Dim flat As IGH_Component = Solve("{439A55A5-2F9E-4f66-9DE2-32F24FEC2EF5}", plane, New GH_Interval(New Interval(3, 3)), New GH_Interval(New Interval(0, 2)))
+    Assert.Empty(Values(flat, 0))
+    Assert.Contains("zero dimensions", Messages(flat, GH_RuntimeMessageLevel.Warning))
+  End Sub
+
+  <Fact>
+  Public Sub AnalysisMeasuresBrepsAndRejectsOpenCurves()
+    ' Area and volume of the 2 x 3 x 4 box brep, with their centroids in the middle of the box.
+    Dim area As IGH_Component = Solve("{2E205F24-9279-47b2-B414-D06DCD0B21A7}", BoxBrep())
+    Assert.Equal(52.0, CDbl(Values(area, 0).Single()), 9)
+    Assert.Equal(New Point3d(1, 1.5, 2), CType(Values(area, 1).Single(), Point3d))
+    Dim volume As IGH_Component = Solve("{224F7648-5956-4b26-80D9-8D771F3DFD5D}", BoxBrep())
+    Assert.Equal(24.0, CDbl(Values(volume, 0).Single()), 9)
+    Assert.Empty(volume.RuntimeMessages(GH_RuntimeMessageLevel.Warning))
+    ' One face alone is open: a volume with a warning.
+    Dim face As New GH_Brep(Brep.CreateFromCornerPoints(New Point3d(0, 0, 0), New Point3d(1, 0, 0), New Point3d(1, 1, 0), New Point3d(0, 1, 0), 0.001))
+    Assert.Contains("not closed", Messages(Solve("{224F7648-5956-4b26-80D9-8D771F3DFD5D}", face), GH_RuntimeMessageLevel.Warning))
+    ' An open curve has no area: an error and no output.
+    Dim open As IGH_Component = Solve("{2E205F24-9279-47b2-B414-D06DCD0B21A7}", New GH_Curve(New LineCurve(New Point3d(0, 0, 0), New Point3d(4, 0, 0))))
+    Assert.Empty(Values(open, 0))
+    Assert.Contains("must be closed", Messages(open, GH_RuntimeMessageLevel.Error))
+  End Sub
+
+  <Fact>
+  Public Sub SurfaceBoundariesJoinTheNakedEdges()
+    ' Two faces sharing one edge: the six naked edges join into one closed loop of length 2+1+2+1.
+    Dim a As Brep = Brep.CreateFromCornerPoints(New Point3d(0, 0, 0), New Point3d(1, 0, 0), New Point3d(1, 1, 0), New Point3d(0, 1, 0), 0.001)
+    Dim b As Brep = Brep.CreateFromCornerPoints(New Point3d(1, 0, 0), New Point3d(2, 0, 0), New Point3d(2, 1, 0), New Point3d(1, 1, 0), 0.001)
+    Dim joined As Brep = Brep.JoinBreps(New Brep() {a, b}, 0.001)(0)
+    Dim loops As List(Of Object) = Values(Solve("{BB0C1104-CBCA-4952-A9D4-D28453A2941F}", New GH_Brep(joined)), 0)
+    Dim boundary As Curve = CType(loops.Single(), Curve)
+    Assert.True(boundary.IsClosed)
+    Assert.Equal(6.0, boundary.GetLength(), 9)
+  End Sub
+
+  <Fact>
+  Public Sub MeshesAreMadeFromBrepFacesAndTakenApart()
+    ' Simple Mesh gives one quad per box face; Deconstruct and Face Vertices read it back.
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim simple As IGH_Component = Place("{C3F9CEA5-6FD4-4db5-959B-08CD08ED9FE1}", document, BoxBrep())
+    Dim parts As IGH_Component = Place("{BA2D8F57-0738-42b4-B5A5-FE4D853517EB}", document)
+    parts.Params.Input(0).AddSource(simple.Params.Output(0))
+    Dim corners As IGH_Component = Place("{AAB142B1-B870-46de-8E86-654C9A554D90}", document)
+    corners.Params.Input(0).AddSource(parts.Params.Output(1))
+    document.NewSolution(False)
+    Assert.Equal(24, Values(parts, 0).Count)
+    Assert.Equal(6, Values(parts, 1).Count)
+    Assert.Equal(New Object() {4}, Values(corners, 0).Skip(1).Take(1).ToArray())
+    ' A face with five corners keeps its four sharpest: one quad and no error.
+    Dim pentagon As Brep = Brep.CreatePlanarBreps(New PolylineCurve(New Point3d() {New Point3d(0, 0, 0), New Point3d(2, 0, 0), New Point3d(3, 1, 0), New Point3d(1, 3, 0), New Point3d(-1, 1, 0), New Point3d(0, 0, 0)}), 0.001)(0)
+    Dim five As IGH_Component = Solve("{C3F9CEA5-6FD4-4db5-959B-08CD08ED9FE1}", New GH_Brep(pentagon))
+    Assert.Empty(five.RuntimeMessages(GH_RuntimeMessageLevel.Error))
+    Dim quad As Mesh = CType(Values(five, 0).Single(), Mesh)
+    Assert.Equal(1, quad.Faces.Count)
+    Assert.Equal(4, quad.Vertices.Count)
+  End Sub
+
+  <Fact>
+  Public Sub BoundingBoxFollowsItsUnionOption()
+    ' Two points: per object, two boxes; after the menu's Union Box, one box around both.
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim bbox As IGH_Component = Place("{0BB3D234-9097-45db-9998-621639C87D3B}", document, CObj(New Object() {Pt(0, 0, 0), Pt(2, 1, 5)}))
+    document.NewSolution(False)
+    Assert.Equal(2, Values(bbox, 0).Count)
+    Dim menu As New ContextMenuStrip()
+    bbox.AppendMenuItems(menu)
+    Dim union As ToolStripMenuItem = menu.Items.OfType(Of ToolStripMenuItem)().First(Function(m) m.Text = "Union Box")
+    Assert.False(union.Checked)
+    union.PerformClick()
+    Assert.Equal("Union Box", bbox.Message)
+    Assert.Equal(GH_ParamAccess.item, bbox.Params.Output(0).Access)
+    Dim box As Box = CType(Values(bbox, 0).Single(), Box)
+    Assert.Equal(New Point3d(2, 1, 5), box.PointAt(1, 1, 1))
+    ' The option is saved with the component and read back into a new one.
+    Dim archive As New GH_IO.Serialization.GH_Archive()
+    archive.AppendObject(bbox, "bbox")
+    Dim copy As IGH_Component = TryCast(Grasshopper.Instances.ComponentServer.EmitObject(bbox.ComponentGuid), IGH_Component)
+    archive.ExtractObject(copy, "bbox")
+    Assert.Equal("Union Box", copy.Message)
+  End Sub
+
+  <Fact>
+  Public Sub IsotrimOfASingularDomainIsRefused()
+    Dim srf As New GH_Surface(New PlaneSurface(Plane.WorldXY, New Interval(0, 4), New Interval(0, 4)))
+    Dim half As IGH_Component = Solve("{6A9CCAAB-1B03-484e-BBDA-BE9C81584A66}", srf, New GH_Interval2D(New UVInterval(New Interval(0, 2), New Interval(0, 4))))
+    Assert.Equal(8.0, AreaMassProperties.Compute(CType(Values(half, 0).Single(), Brep)).Area, 9)
+    ' A U-domain wholly beyond the surface collapses onto its edge.
+    Dim beyond As IGH_Component = Solve("{6A9CCAAB-1B03-484e-BBDA-BE9C81584A66}", srf, New GH_Interval2D(New UVInterval(New Interval(5, 6), New Interval(0, 4))))
+    Assert.Empty(Values(beyond, 0))
+    Assert.Contains("U-domain is singular", Messages(beyond, GH_RuntimeMessageLevel.Remark))
+  End Sub
+
+End Class
