@@ -182,7 +182,7 @@ Public Class ScriptEditor
   Private Sub ScriptEditor_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
     GH_WindowsControlUtil.FixTextRenderingDefault(Me.Controls)
     chkShrink.Checked = Shrink
-    srcScript.SyntaxPaint.ReadonlyBackColor = Grasshopper.GUI.GH_GraphicsUtil.Colour_Scale(srcScript.BackColor, 0.9)
+    srcScript.SyntaxPaint.ReadonlyBackColor = Grasshopper.GUI.GH_GraphicsUtil.ScaleColour(srcScript.BackColor, 0.9)
     QWhale.Syntax.SyntaxConsts.DefaultCompletionDelay = 0
   End Sub
   Private Sub srcScript_NeedCodeCompletion(ByVal sender As System.Object, ByVal e As QWhale.Syntax.CodeCompletionArgs) Handles srcScript.NeedCodeCompletion
@@ -348,7 +348,7 @@ Public Class ScriptEditor
   Protected Sub Register_Default_Assemblies(ByVal refrep As QWhale.Syntax.CodeCompletion.ReflectionRepository)
     refrep.RegisterAssembly(System.Reflection.Assembly.GetAssembly(GetType(RMA.OpenNURBS.IOn)))
     refrep.RegisterAssembly(System.Reflection.Assembly.GetAssembly(GetType(RMA.Rhino.IRhinoApp)))
-    refrep.RegisterAssembly(System.Reflection.Assembly.GetAssembly(GetType(Grasshopper.Plugin.GH_GrasshopperPlugin)))
+    refrep.RegisterAssembly(System.Reflection.Assembly.GetAssembly(GetType(Grasshopper.Kernel.GH_Document)))
     refrep.RegisterAssembly(System.Reflection.Assembly.GetAssembly(GetType(System.AppDomain)))
     refrep.RegisterAssembly(System.Reflection.Assembly.GetAssembly(GetType(System.Uri)))
     refrep.RegisterAssembly(System.Reflection.Assembly.GetAssembly(GetType(System.Xml.ConformanceLevel)))

@@ -16,7 +16,7 @@ Public Class Component_Sweep1Surface
   Protected Overrides Sub RegisterInputParams(ByVal pManager As GH_Component.GH_InputParamManager)
     pManager.Register_CurveParam("Rail", "R", "Rail curve")
     pManager.Register_CurveParam("Sections", "S", "Section curves", GH_ParamAccess.list)
-    pManager.Register_BooleanParam("Trim", "T", "Trim at kinks", True)
+    pManager.Register_BooleanParam("Trim", "T", "Trim at kinks", True, False)
   End Sub
 
   Protected Overrides Sub RegisterOutputParams(ByVal pManager As GH_Component.GH_OutputParamManager)

@@ -461,5 +461,22 @@ namespace Tests
         Assert.Contains("Command TestClearPerFaceColors: Success", s.Text);
       }
     }
+
+    [Fact]
+    public void PlanarDifferenceCutsTheSecondSquareOutOfTheFirst()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        System.Func<double, double, System.Guid> square = (x, y) => s.Doc.Objects.AddBrep(Brep.CreatePlanarBreps(new Polyline(new[] {
+          new Point3d(x, y, 0), new Point3d(x + 2, y, 0), new Point3d(x + 2, y + 2, 0), new Point3d(x, y + 2, 0), new Point3d(x, y, 0) }).ToPolylineCurve(), 0.001)[0]);
+        var a = square(0, 0); var b = square(1, 1);
+        s.Run("PlanarDifference " + a + " " + b);
+        // Both inputs are replaced by the L-shaped rest of the first square.
+        var rest = Assert.Single(s.Doc.Objects).Geometry as Brep;
+        Assert.Equal(3.0, rest.GetArea(), 6);
+        Assert.Equal(new Point3d(0, 0, 0), rest.GetBoundingBox(true).Min);
+        Assert.Equal(new Point3d(2, 2, 0), rest.GetBoundingBox(true).Max);
+      }
+    }
   }
 }

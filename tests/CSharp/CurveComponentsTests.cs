@@ -1,6 +1,9 @@
+using System;
 using System.Drawing;
 using System.Linq;
+using System.Reflection;
 using Grasshopper.Kernel;
+using Grasshopper.Kernel.Parameters;
 using Grasshopper.Kernel.Types;
 using Rhino.Geometry;
 using Xunit;
@@ -22,6 +25,10 @@ namespace Tests
     const string Spectral = "{C80A29C5-D1A0-4AA4-B3B6-31F039D443BE}";
     const string PointOrder = "{0AD9F1AB-2204-45BB-B282-474469E2FA7B}";
     const string FilletEdge = "{4B87EB13-F87C-4FF1-AE0E-6C9F1F2AECBD}";
+    const string CurvePointAt = "{7F6A9D34-0470-4bb7-AADD-07496BCBE572}";
+    const string Cache = "fe6ffbec-78e6-494a-ae7e-3f2c04d6fc12";
+    const string CacheAccess = "E875EDEA-33ED-4015-A075-C2A63A8FC567";
+    const string CageMorph = "{4C4F3756-0500-4114-B76C-3F8097C95DFD}";
 
     static readonly LineCurve Line10 = new LineCurve(new Point3d(0, 0, 0), new Point3d(10, 0, 0));
 
@@ -107,6 +114,91 @@ namespace Tests
       // Filleting is not computed by the host stand-in: the shape comes out as it went in.
       Assert.Contains("Fillet edge operation failed.", Messages(c, GH_RuntimeMessageLevel.Warning));
       Assert.Equal(6, ((Brep)Values(c, 0).Single()).Faces.Count);
+    }
+
+    [Fact]
+    public void PointOnCurveFollowsItsFractionAndShowsAGumballPerCurve()
+    {
+      var document = new GH_Document();
+      var curves = new Param_Curve();
+      curves.SetPersistentData(new object[] { Line10, new LineCurve(new Point3d(0, 5, 0), new Point3d(0, 9, 0)) });
+      document.AddObject(curves, false);
+      var param = (IGH_Param)Grasshopper.Instances.ComponentServer.EmitObject(new Guid(CurvePointAt));
+      document.Enabled = true;
+      document.AddObject(param, false);
+      param.AddSource(curves);
+      document.NewSolution(false);
+      var points = param.VolatileData.AllData(true).Select(g => (Point3d)g.ScriptVariable()).ToArray();
+      Assert.Equal(5.0, points[0].X, 6);
+      Assert.Equal(7.0, points[1].Y, 6);
+
+      // A saved state sets the fraction; the next solution uses it.
+      ((IGH_StateAwareObject)param).LoadState("0.25");
+      document.NewSolution(false);
+      Assert.Equal(2.5, ((Point3d)param.VolatileData.AllData(true).First().ScriptVariable()).X, 6);
+
+      // Selecting the parameter shows one gumball on each curve.
+      param.Attributes.Selected = true;
+      Assert.Equal(2, (int)param.Attributes.GetType().GetProperty("GumballCount").GetValue(param.Attributes));
+    }
+
+    [Fact]
+    public void CacheKeepsDataUnderAKeyForCacheAccess()
+    {
+      var document = new GH_Document();
+      var cache = Place(Cache, document);
+      var access = Place(CacheAccess, document);
+      Set(cache, 0, "a");
+      Set(cache, 1, 1, 2, 3);
+      access.Params.Input[0].AddSource(cache.Params.Output[1]);
+      Set(access, 1, "a");
+      document.NewSolution(false);
+      Assert.Equal(new object[] { "a" }, Values(cache, 0).ToArray());
+      Assert.Equal(new object[] { 1, 2, 3 }, Values(access, 0).ToArray());
+
+      // An unknown key gives nothing, without an error.
+      Set(access, 1, "b");
+      document.NewSolution(false);
+      Assert.Empty(Values(access, 0));
+      Assert.Equal("", Messages(access, GH_RuntimeMessageLevel.Error));
+    }
+
+    static bool SplitLargeCells(Interval x, Interval y) { return x.Length > 0.3; }
+
+    [Fact]
+    public void HilbertCurveVisitsNeighbouringCellsInTurn()
+    {
+      var type = Place(CircleCNR).GetType().Assembly.GetType("Hilbert.HilbertCurve");
+      var split = Delegate.CreateDelegate(type.GetNestedType("SubdivisionDelegate"), typeof(CurveComponentsTests).GetMethod(nameof(SplitLargeCells), BindingFlags.NonPublic | BindingFlags.Static));
+      var hilbert = type.GetMethod("Hilbert", new[] { typeof(Interval), typeof(Interval), split.GetType() });
+      var points = (System.Collections.Generic.List<Point3d>)hilbert.Invoke(Activator.CreateInstance(type, true), new object[] { new Interval(0, 1), new Interval(0, 1), split });
+      // Two subdivisions: 16 cell centres, each next to the one before.
+      Assert.Equal(16, points.Distinct().Count());
+      for (int i = 1; i < points.Count; i++) Assert.Equal(0.25, points[i].DistanceTo(points[i - 1]), 12);
+      Assert.Equal(new Point3d(0.125, 0.125, 0), points[0]);
+      Assert.Equal(new Point3d(0.875, 0.125, 0), points[15]);
+      // A domain of no width is refused.
+      var refused = Assert.Throws<TargetInvocationException>(() => hilbert.Invoke(Activator.CreateInstance(type, true), new object[] { new Interval(1, 1), new Interval(0, 1), split }));
+      Assert.IsType<InvalidOperationException>(refused.InnerException);
+    }
+
+    [Fact]
+    public void CageMorphCarriesAMeshInsideItsCage()
+    {
+      var cage = Mesh.CreateFromBox(new BoundingBox(new Point3d(0, 0, 0), new Point3d(4, 4, 4)), 1, 1, 1);
+      cage.Faces.ConvertQuadsToTriangles();
+      var target = cage.DuplicateMesh();
+      target.Transform(Transform.Scale(Point3d.Origin, 2));
+      var inside = new Mesh();
+      inside.Vertices.Add(1, 1, 1);
+      inside.Vertices.Add(3, 1, 1);
+      inside.Vertices.Add(2, 3, 2);
+      inside.Faces.AddFace(0, 1, 2);
+      var c = Solve(CageMorph, inside, cage, target);
+      // Scaling the cage scales what it holds.
+      var morphed = ((Mesh)Values(c, 0).Single()).Vertices.ToPoint3dArray();
+      Assert.Equal(0.0, morphed[0].DistanceTo(new Point3d(2, 2, 2)), 6);
+      Assert.Equal(0.0, morphed[2].DistanceTo(new Point3d(4, 6, 4)), 6);
     }
   }
 }

@@ -37,6 +37,22 @@ Public Class GrasshopperPluginTests
   End Sub
 
   <Fact>
+  Public Sub PreferencesShowEveryPageBesideTheEditor()
+    Assert.True(Registry.RunLine("-Grasshopper Window Show"))
+    Dim editor As Grasshopper.GUI.GH_DocumentEditor = Grasshopper.Instances.DocumentEditor
+    Using preferences As New Grasshopper.GUI.GH_SettingsGUI()
+      preferences.Show(editor)
+      For Each page As Grasshopper.GUI.IGH_SettingFrontend In preferences.Frontends
+        Assert.True(preferences.ShowPage(page.Name), page.Name)
+        Windows.Forms.Application.DoEvents()
+        Assert.Same(page, preferences.ActiveFrontend)
+      Next
+      Assert.False(editor.IsDisposed)
+    End Using
+    Assert.True(Registry.RunLine("-Grasshopper Window Hide"))
+  End Sub
+
+  <Fact>
   Public Sub ScriptedCommandOpensADocumentAndSwitchesTheSolver()
     Dim registry As Host.CommandRegistry = GrasshopperPluginTests.Registry
     Assert.Contains("GrasshopperPlugin.GrasshopperPlugin (GrasshopperPlugin): Success", PluginLog.ToString())

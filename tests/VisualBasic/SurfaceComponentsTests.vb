@@ -152,4 +152,30 @@ Public Class SurfaceComponentsTests
     Assert.Contains("U-domain is singular", Messages(beyond, GH_RuntimeMessageLevel.Remark))
   End Sub
 
+  <Fact>
+  Public Sub PlanarSurfaceAndCapHolesCloseOutlines()
+    ' Planar Srf (freeform) fills a closed 2 x 3 rectangle.
+    Dim rect As New GH_Curve(New PolylineCurve(New Point3d() {New Point3d(0, 0, 0), New Point3d(2, 0, 0), New Point3d(2, 3, 0), New Point3d(0, 3, 0), New Point3d(0, 0, 0)}))
+    Dim planar As IGH_Component = Solve("{D51E9B65-AA4E-4fd6-976C-CEF35D421D05}", rect)
+    Assert.Equal(6.0, AreaMassProperties.Compute(CType(Values(planar, 0).Single(), Brep)).Area, 9)
+    ' Cap Holes (solids) closes an open unit box into a solid of volume 1.
+    Dim c As Func(Of Double, Double, Double, Point3d) = Function(x, y, z) New Point3d(x, y, z)
+    Dim sides As Brep() = {
+      Brep.CreateFromCornerPoints(c(0, 0, 0), c(0, 1, 0), c(1, 1, 0), c(1, 0, 0), 0.001),
+      Brep.CreateFromCornerPoints(c(0, 0, 0), c(1, 0, 0), c(1, 0, 1), c(0, 0, 1), 0.001),
+      Brep.CreateFromCornerPoints(c(1, 0, 0), c(1, 1, 0), c(1, 1, 1), c(1, 0, 1), 0.001),
+      Brep.CreateFromCornerPoints(c(1, 1, 0), c(0, 1, 0), c(0, 1, 1), c(1, 1, 1), 0.001),
+      Brep.CreateFromCornerPoints(c(0, 1, 0), c(0, 0, 0), c(0, 0, 1), c(0, 1, 1), 0.001)}
+    Dim open As Brep = Brep.JoinBreps(sides, 0.001).Single()
+    Assert.False(open.IsSolid)
+    Dim capped As Brep = CType(Values(Solve("{B648D933-DDEA-4e75-834C-8F6F3793E311}", New GH_Brep(open)), 0).Single(), Brep)
+    Assert.True(capped.IsSolid)
+    Assert.Equal(1.0, capped.GetVolume(), 9)
+    ' A twisted face has no planar hole to cap: an error and no output.
+    Dim twisted As New GH_Brep(Brep.CreateFromCornerPoints(c(0, 0, 0), c(1, 0, 0), c(1, 1, 1), c(0, 1, 0), 0.001))
+    Dim failed As IGH_Component = Solve("{B648D933-DDEA-4e75-834C-8F6F3793E311}", twisted)
+    Assert.Empty(Values(failed, 0))
+    Assert.Contains("Capping algorithm failed", Messages(failed, GH_RuntimeMessageLevel.Error))
+  End Sub
+
 End Class

@@ -22,7 +22,8 @@ Namespace Grasshopper.GUI
     Private _Text As String
     Public Overrides Property Text As String
       Get
-        Return _Text
+        ' Like every control's Text, never Nothing: the window caption is read from it.
+        Return If(_Text, String.Empty)
       End Get
       Set
         _Text = Value

@@ -381,11 +381,14 @@ Namespace Grasshopper.GUI
     End Sub
     Protected Overrides Sub OnLayout(ByVal e As LayoutEventArgs)
       MyBase.OnLayout(e)
+      ' The base constructor lays the control out before the slider field is set.
+      If m_slider Is Nothing Then Return
       m_slider.Bounds = Rectangle.FromLTRB(Padding.Left, Padding.Top, Width - Padding.Right, Height - Padding.Bottom)
       Invalidate()
     End Sub
     Protected Overrides Sub OnFontChanged(ByVal e As EventArgs)
       MyBase.OnFontChanged(e)
+      If m_slider Is Nothing Then Return
       m_slider.Font = Font
       Invalidate()
     End Sub

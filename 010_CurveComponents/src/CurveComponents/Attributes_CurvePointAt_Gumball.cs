@@ -268,7 +268,7 @@ namespace CurveComponents
                 if ( !curve.ClosestPoint(curvePoint, out double t) ) { return; }
                 curve.FrameAt(t, out Plane frame);
 
-                if ( !conduit.UpdateGumball(frame) ) { return; }
+                if ( !conduit.UpdateGumball(frame.Origin, line) ) { return; }
 
                 e.View.Document.Views.Redraw();
 

@@ -353,7 +353,7 @@ namespace CurveComponents
 
     static System.Drawing.Bitmap ErrorBitmap(string error)
     {
-      Size sz = Grasshopper.Kernel.GH_FontServer.MeasureString(error, Control.DefaultFont);
+      Size sz = Size.Ceiling(Grasshopper.Kernel.GH_FontServer.MeasureString(error, Control.DefaultFont));
       // Adds 20 pixels around the measured text for padding.
       Rectangle bnd = new Rectangle(0, 0, sz.Width + 20, sz.Height + 20);
 

@@ -4,6 +4,7 @@ using System.Net;
 using System.Drawing;
 using Rhino.Geometry;
 using Grasshopper.Kernel;
+using Grasshopper.Kernel.Attributes;
 using Grasshopper.Kernel.Data;
 using Grasshopper.GUI;
 using Grasshopper.GUI.Canvas;
@@ -159,7 +160,7 @@ namespace CurveComponents
     {
       // At Moderate or stricter levels the downloaded picture is replaced by a 500x50 notice and
       // never shown.
-      if( GH_PruderySetting.Moderate <= Grasshopper.CentralSettings.PruderyLevel )
+      if( GH_PruderyFilter.Medium <= Grasshopper.CentralSettings.PruderyLevel )
       {
         new_image = new Bitmap(500, 50);
         Graphics g = Graphics.FromImage(new_image);
@@ -262,7 +263,7 @@ namespace CurveComponents
           if (e.Error != null)
           {
             Font f = Control.DefaultFont;
-            Size size = GH_FontServer.MeasureString(e.Error.Message, f);
+            Size size = Size.Ceiling(GH_FontServer.MeasureString(e.Error.Message, f));
             Rectangle rec = new Rectangle(0, 0, size.Width + 10, size.Height + 10);
             StringFormat sf = new StringFormat();
             sf.Alignment = StringAlignment.Near;

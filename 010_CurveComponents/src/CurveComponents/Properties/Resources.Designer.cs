@@ -1159,5 +1159,25 @@ namespace CurveComponents.Properties {
                 return ((System.Drawing.Bitmap)(obj));
             }
         }
+        
+        internal static System.Drawing.Bitmap Custom_24x24_LolCats {
+            get {
+                object obj = ResourceManager.GetObject("Custom_24x24_LolCats", resourceCulture);
+                return ((System.Drawing.Bitmap)(obj));
+            }
+        }
+        
+        internal static System.Drawing.Bitmap Custom_24x24_ImageGallery {
+            get {
+                object obj = ResourceManager.GetObject("Custom_24x24_ImageGallery", resourceCulture);
+                return ((System.Drawing.Bitmap)(obj));
+            }
+        }
+        
+        internal static string lolcatlinks {
+            get {
+                return ResourceManager.GetString("lolcatlinks", resourceCulture);
+            }
+        }
     }
 }

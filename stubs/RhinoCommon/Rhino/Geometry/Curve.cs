@@ -149,6 +149,43 @@ namespace Rhino.Geometry
       ClosestPoint(testPoint, out t);
       return maximumDistance <= 0 || Evaluate(t).DistanceTo(testPoint) <= maximumDistance;
     }
+    /// <summary>The nearest pair of points of this curve and another: the nearest sampled pair, refined by projecting from one curve to the other in turn.</summary>
+    public bool ClosestPoints(Curve otherCurve, out Point3d pointOnThisCurve, out Point3d pointOnOtherCurve)
+    {
+      pointOnThisCurve = pointOnOtherCurve = Point3d.Unset;
+      if (otherCurve == null) return false;
+      double best = double.MaxValue;
+      var others = otherCurve.Sample(Samples);
+      foreach (var p in Sample(Samples))
+        foreach (var q in others)
+        {
+          double d = p.DistanceToSquared(q);
+          if (d < best) { best = d; pointOnThisCurve = p; pointOnOtherCurve = q; }
+        }
+      for (int i = 0; i < 50; i++)
+      {
+        ClosestPoint(pointOnOtherCurve, out double ta);
+        var pa = Evaluate(ta);
+        otherCurve.ClosestPoint(pa, out double tb);
+        var pb = otherCurve.Evaluate(tb);
+        bool settled = pa.DistanceTo(pointOnThisCurve) + pb.DistanceTo(pointOnOtherCurve) <= RhinoMath.ZeroTolerance;
+        pointOnThisCurve = pa; pointOnOtherCurve = pb;
+        if (settled) break;
+      }
+      return true;
+    }
+    /// <summary>The frame at t: origin on the curve, X along the tangent, Y toward the centre of curvature (a perpendicular where the curve is straight).</summary>
+    public bool FrameAt(double t, out Plane plane)
+    {
+      plane = Plane.Unset;
+      var x = TangentAt(t);
+      if (x.IsZero) return false;
+      var k = CurvatureAt(t);
+      var y = k - (k * x) * x;
+      if (!y.Unitize()) { y = new Vector3d(); y.PerpendicularTo(x); y.Unitize(); }
+      plane = new Plane(PointAt(t), x, y);
+      return true;
+    }
 
     public double[] DivideByCount(int segmentCount, bool includeEnds)
     {

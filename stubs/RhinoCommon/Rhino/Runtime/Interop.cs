@@ -18,6 +18,21 @@ namespace Rhino.Runtime
       return rhinoObject == null ? IntPtr.Zero : GCHandle.ToIntPtr(GCHandle.Alloc(rhinoObject));
     }
 
+    /// <summary>The older API's curve (RMA.OpenNURBS.OnCurve) over a copy of the curve, typed as object as this assembly does not reference the older one.</summary>
+    public static object ToOnCurve(Geometry.Curve source)
+    {
+      if (source == null) return null;
+      var type = Type.GetType("RMA.OpenNURBS.OnCurve, Rhino_DotNET", true);
+      return Activator.CreateInstance(type, source.DuplicateCurve());
+    }
+
+    /// <summary>A copy of the brep held by the older API's brep (RMA.OpenNURBS.OnBrep).</summary>
+    public static Geometry.Brep FromOnBrep(object source)
+    {
+      var brep = source?.GetType().GetMethod("ToGeometryBase")?.Invoke(source, null) as Geometry.Brep;
+      return brep?.DuplicateBrep();
+    }
+
     public static Display.ViewCaptureSettings ViewCaptureFromPointer(IntPtr ptr)
     {
       return ptr == IntPtr.Zero ? null : GCHandle.FromIntPtr(ptr).Target as Display.ViewCaptureSettings;

@@ -8,6 +8,7 @@ namespace RMA.OpenNURBS
     On3dPoint PointAtStart();
     On3dPoint PointAtEnd();
     bool IsClosed();
+    bool GetClosestPoint(IOn3dPoint point, ref double t);
     OnCurve DuplicateCurve();
   }
 }

@@ -1,0 +1,102 @@
+using System.Linq;
+using Grasshopper.Kernel;
+using Grasshopper.Kernel.Types;
+using Rhino.Geometry;
+using Xunit;
+using static Tests.ComponentDocument;
+
+namespace Tests
+{
+  /// <summary>
+  /// The model and IO components of part 032 (IOComponents.gha), placed in a document and solved
+  /// on real inputs.
+  /// </summary>
+  public class IOComponentsTests
+  {
+    const string PointCloudClosestPoint = "{6E7F413C-7D1A-45BB-B337-90C3376F6A0B}";
+    const string ReducePointCloud = "{c64901d0-c4ad-4d2a-b389-6f7c6fbe318d}";
+    const string AndFilter = "{7f3681b2-84bb-4da1-ba7a-c19bce165595}";
+    const string NotFilter = "{D7F090C3-F5C5-42FF-801B-19A4C2CD9274}";
+    const string DraftingScale = "{accca90f-6fb7-4c68-b8f4-dcfa3a68dd6c}";
+    const string MeshTextureCoordinates = "{2b4b1caa-1b57-4a0a-b543-6de92acff851}";
+    const string ModelObject = "{d7071c97-bc7f-4966-beba-b7110064eebf}";
+
+    static PointCloud Cloud(params Point3d[] points) => new PointCloud(points);
+
+    [Fact]
+    public void PointCloudsFindTheClosestPointOfACloud()
+    {
+      var cloud = Cloud(new Point3d(0, 0, 0), new Point3d(5, 0, 0), new Point3d(9, 1, 0));
+      var c = Solve(PointCloudClosestPoint, new Point3d(6, 0, 0), new GH_PointCloud(cloud));
+      Assert.Equal(new Point3d(5, 0, 0), (Point3d)Values(c, 0).Single());
+      Assert.Equal(1, (int)Values(c, 1).Single());
+      Assert.Equal(1.0, (double)Values(c, 2).Single(), 12);
+    }
+  
+    /// <summary>A parameter holding the filter, wired into input i of the component.</summary>
+    static void Wire(IGH_Component component, int input, GH_Predicate filter)
+    {
+      var source = new Grasshopper.Kernel.Parameters.Param_GenericObject();
+      source.PersistentData.Append(filter);
+      component.OnPingDocument().AddObject(source, false);
+      component.Params.Input[input].AddSource(source);
+    }
+
+    [Fact]
+    public void FilteringCombinesAndNegatesFilters()
+    {
+      var and = Place(AndFilter);
+      Wire(and, 0, new GH_Predicate(x => System.Convert.ToDouble(x) > 2, "{0} > 2"));
+      Wire(and, 1, new GH_Predicate(x => System.Convert.ToDouble(x) < 5, "{0} < 5"));
+      var not = Place(NotFilter, and.OnPingDocument());
+      not.Params.Input[0].AddSource(and.Params.Output[0]);
+      and.OnPingDocument().NewSolution(false);
+      var both = (GH_Predicate)and.Params.Output[0].VolatileData.AllData(true).Single();
+      Assert.True(both.Invoke(3.0));
+      Assert.False(both.Invoke(6.0));
+      var neither = (GH_Predicate)not.Params.Output[0].VolatileData.AllData(true).Single();
+      Assert.False(neither.Invoke(3.0));
+      Assert.True(neither.Invoke(1.0));
+    }
+
+    [Fact]
+    public void DraftingSetsTheScalesOfTheActiveDocument()
+    {
+      var doc = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = doc;
+      // A zero hatch scale is ignored; the linetype scale is set; outputs read the document back.
+      var c = Solve(DraftingScale, true, null, null, 0.0, 2.5);
+      Assert.Equal("", Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning));
+      Assert.True((bool)Values(c, 0).Single());
+      Assert.Equal(2.5, doc.Linetypes.LinetypeScale, 12);
+      Assert.Equal(2.5, (double)Values(c, 4).Single(), 12);
+      Assert.Equal(doc.ModelSpaceHatchScale, (double)Values(c, 3).Single(), 12);
+      Assert.True(doc.ModelSpaceHatchScale > 0);
+    }
+
+    [Fact]
+    public void RenderGivesAMeshItsTextureCoordinatesCyclically()
+    {
+      var mesh = new Mesh();
+      for (int i = 0; i < 5; i++) mesh.Vertices.Add(i, 0, 0);
+      var c = Solve(MeshTextureCoordinates, new GH_Mesh(mesh), new object[] { new Point3d(0, 0, 0), new Point3d(1, 0, 0), new Point3d(0, 1, 0) });
+      var uv = Values(c, 1).Cast<Point3d>().Select(p => p.X + 2 * p.Y).ToArray();
+      Assert.Equal(new[] { 0.0, 1.0, 2.0, 0.0, 1.0 }, uv);
+      // The upstream mesh keeps its own (empty) coordinates.
+      Assert.Equal(0, mesh.TextureCoordinates.Count);
+    }
+  
+    [Fact]
+    public void ObjectsMakeAModelObjectFromGeometryAndAName()
+    {
+      var c = Solve(ModelObject, null, new GH_Curve(new LineCurve(new Point3d(0, 0, 0), new Point3d(4, 0, 0))), "Beam");
+      Assert.Equal("", Messages(c, GH_RuntimeMessageLevel.Warning));
+      Assert.IsType<Grasshopper.Rhinoceros.Model.ModelObject>(c.Params.Output[0].VolatileData.AllData(true).Single());
+      Assert.Equal("Beam", Values(c, 2).Single().ToString());
+      // An invalid name stops the solution with a warning.
+      var bad = Solve(ModelObject, null, new GH_Curve(new LineCurve(new Point3d(0, 0, 0), new Point3d(4, 0, 0))), "bad\nname");
+      Assert.Contains("is not a valid object name", Messages(bad, GH_RuntimeMessageLevel.Warning));
+      Assert.Empty(Values(bad, 0));
+    }
+  }
+}

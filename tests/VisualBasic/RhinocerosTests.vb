@@ -1,0 +1,123 @@
+Imports System.Drawing
+Imports Grasshopper.Kernel
+Imports Grasshopper.Kernel.Parameters
+Imports Grasshopper.Kernel.Types
+Imports Grasshopper.Rhinoceros
+Imports Grasshopper.Rhinoceros.Display
+Imports Grasshopper.Rhinoceros.Model
+Imports Grasshopper.Rhinoceros.Model.Params
+Imports Grasshopper.Rhinoceros.Render
+Imports Rhino
+Imports Rhino.DocObjects
+Imports Rhino.Geometry
+
+''' <summary>
+''' The host-facing jobs of part 005: a model object param references objects of the host
+''' document into a solution, a solved result is baked into the host document with its layer,
+''' colour, material and name, and model objects read and write their objects' properties.
+''' </summary>
+<Collection("Host document")>
+Public Class RhinocerosTests
+
+  ''' <summary>A new document; documents solve only once enabled.</summary>
+  Private Shared Function NewDocument() As GH_Document
+    Return New GH_Document() With {.Enabled = True}
+  End Function
+
+  ''' <summary>A fresh host document, made the active one (referenced data loads from it).</summary>
+  Private Shared Function NewHostDocument() As RhinoDoc
+    Dim doc As New RhinoDoc()
+    RhinoDoc.ActiveDoc = doc
+    Return doc
+  End Function
+
+  <Fact>
+  Public Sub ModelObjectParamReferencesHostObjectsIntoTheSolution()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim layerIndex As Integer = host.Layers.Add("Walls", Color.Red)
+    Dim attributes As New ObjectAttributes() With {.Name = "Wall A", .LayerIndex = layerIndex}
+    Dim id As Guid = host.Objects.AddLine(New Line(0, 0, 0, 10, 0, 0), attributes)
+
+    Dim document As GH_Document = NewDocument()
+    Dim objects As New Param_ModelObject()
+    objects.PersistentData.Append(New ModelObject(id))
+    document.AddObject(objects, False)
+    document.NewSolution(False)
+
+    Dim values = objects.VolatileData.AllData(True).Cast(Of ModelObject)().ToList()
+    Assert.Single(values)
+    Assert.Equal("Wall A", values(0).Name.ToString())
+    Assert.Equal("Walls", values(0).Layer.Path.ToString())
+  End Sub
+
+  <Fact>
+  Public Sub BakingASolvedModelObjectAddsItWithItsAttributes()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim document As GH_Document = NewDocument()
+    Dim curves As New Param_Curve()
+    curves.PersistentData.Append(New GH_Curve(New LineCurve(New Point3d(0, 0, 0), New Point3d(0, 5, 0))))
+    document.AddObject(curves, False)
+    Dim objects As New Param_ModelObject()
+    document.AddObject(objects, False)
+    objects.AddSource(curves)
+    document.NewSolution(False)
+
+    ' The curve flows in as a model object; its properties are written and it is baked.
+    Dim solved = objects.VolatileData.AllData(True).Cast(Of ModelObject)().Single()
+    Dim edit As ModelObject.Attributes = solved.ToAttributes()
+    edit.Name = "Beam"
+    edit.Layer = "Structure"
+    edit.Display = New ObjectDisplay.Attributes() With {.Color = ModelColor.FromArgb(0, 0, 255)}
+    edit.Render = New ObjectRender.Attributes() With {.Material = CType(CType("Steel", ModelRenderMaterial.Attributes), ModelRenderMaterial)}
+    Dim baked As New Param_ModelObject()
+    baked.PersistentData.Append(CType(edit, ModelObject))
+    document.AddObject(baked, False)
+    document.NewSolution(False)
+
+    Dim ids As New List(Of Guid)
+    baked.BakeGeometry(host, host.CreateDefaultAttributes(), ids)
+
+    Assert.Single(ids)
+    Dim rhinoObject As RhinoObject = host.Objects.FindId(ids(0))
+    Assert.NotNull(rhinoObject)
+    Assert.Equal("Beam", rhinoObject.Attributes.Name)
+    Assert.Equal("Structure", host.Layers(rhinoObject.Attributes.LayerIndex).Name)
+    Assert.Equal(ObjectColorSource.ColorFromObject, rhinoObject.Attributes.ColorSource)
+    Assert.Equal(Color.FromArgb(0, 0, 255).ToArgb(), rhinoObject.Attributes.ObjectColor.ToArgb())
+    Assert.Equal(ObjectMaterialSource.MaterialFromObject, rhinoObject.Attributes.MaterialSource)
+    Assert.Equal(5.0, DirectCast(rhinoObject.Geometry, Curve).GetLength(), 6)
+  End Sub
+
+  <Fact>
+  Public Sub ModelObjectReadsTheHostObjectsPropertiesAndWritesNewOnes()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim attributes As New ObjectAttributes() With {
+      .Name = "Column",
+      .ObjectColor = Color.FromArgb(10, 20, 30),
+      .ColorSource = ObjectColorSource.ColorFromObject
+    }
+    Dim id As Guid = host.Objects.AddPoint(New Point3d(1, 2, 3), attributes)
+
+    Dim read As New ModelObject(host.Objects.FindId(id))
+    Assert.Equal("Column", read.Name.ToString())
+    Assert.Equal(ObjectColorSource.ColorFromObject, read.Display.Color.Value.Source)
+    Assert.Equal(Color.FromArgb(10, 20, 30).ToArgb(), CType(read.Display.Color.Value, ModelColor).ToArgb())
+
+    ' A copy with a new name and colour flows through a param with the values written.
+    Dim edit As ModelObject.Attributes = read.ToAttributes()
+    edit.Name = "Column 2"
+    edit.Display = New ObjectDisplay.Attributes() With {.Color = ObjectColorSource.ColorFromLayer}
+    Dim param As New Param_ModelObject()
+    param.PersistentData.Append(CType(edit, ModelObject))
+    Dim document As GH_Document = NewDocument()
+    document.AddObject(param, False)
+    document.NewSolution(False)
+
+    Dim written = param.VolatileData.AllData(True).Cast(Of ModelObject)().Single()
+    Assert.Equal("Column 2", written.Name.ToString())
+    Assert.Equal(ObjectColorSource.ColorFromLayer, written.Display.Color.Value.Source)
+    ' The host object itself is untouched.
+    Assert.Equal("Column", host.Objects.FindId(id).Attributes.Name)
+  End Sub
+
+End Class
