@@ -69,6 +69,13 @@ Public Module EtoExtensions
   End Function
 
   ''' <summary>
+  ''' Shows a windows forms dialog modally over the given parent window.
+  ''' </summary>
+  Public Function ShowDialog(dialog As System.Windows.Forms.Form, parent As System.Windows.Forms.IWin32Window) As System.Windows.Forms.DialogResult
+    Return dialog.ShowDialog(parent)
+  End Function
+
+  ''' <summary>
   ''' Converts a windows forms or Component for a parent window, into an Eto 
   ''' Window for a parent, to be used in Eto forms calls.
   ''' </summary>

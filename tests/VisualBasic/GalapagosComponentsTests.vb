@@ -13,6 +13,9 @@ Imports Grasshopper.Kernel.Types
 ''' </summary>
 Public Class GalapagosComponentsTests
 
+  ' The libraries load on the server's first use; this class names GalapagosComponents.gha's own
+  ' types, which resolve only once the server has loaded it.
+  Private Shared ReadOnly s_server As GH_ComponentServer = Grasshopper.Instances.ComponentServer
 
   Private Class Model
     Public ReadOnly Document As New GH_Document() With {.Enabled = True}

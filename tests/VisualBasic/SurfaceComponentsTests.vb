@@ -118,6 +118,24 @@ Public Class SurfaceComponentsTests
   End Sub
 
   <Fact>
+  Public Sub CustomMeshSettingsReachAMesherSettingsParameter()
+    ' Custom Mesh Settings with Stitch off and a 90 degree Max Angle, wired into a Mesher Settings
+    ' parameter as a mesh component's settings input is.
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim custom As IGH_Component = Place("{4A0180E5-D8F9-46e7-BD34-CED804601462}", document, New GH_Boolean(False), Nothing, Nothing, Nothing, Nothing, Nothing, New GH_Number(0.5), New GH_Number(90.0))
+    Dim target As New Parameters.Param_MeshParameters()
+    document.AddObject(target, False)
+    target.AddSource(custom.Params.Output(0))
+    document.NewSolution(False)
+    Dim settings As MeshingParameters = DirectCast(target.VolatileData.AllData(True).Single(), GH_MeshingParameters).Value
+    Assert.True(settings.JaggedSeams)
+    Assert.Equal(Math.PI / 2, settings.GridAngle, 9)
+    Assert.Equal(0.5, settings.Tolerance, 9)
+    Assert.Equal(0.0, settings.RelativeTolerance, 9)
+    Assert.Equal(400, settings.GridMaxCount)
+  End Sub
+
+  <Fact>
   Public Sub BoundingBoxFollowsItsUnionOption()
     ' Two points: per object, two boxes; after the menu's Union Box, one box around both.
     Dim document As New GH_Document() With {.Enabled = True}

@@ -23,10 +23,10 @@ Public Class GH_GrasshopperComponentDumpCommand
 
     Public Overrides Function RunCommand(ByVal context As RMA.Rhino.IRhinoCommandContext) As IRhinoCommand.result
 
-        Dim obj_pool As List(Of GH_ObjectProxy) = GH_InstanceServer.ComponentServer.ObjectProxyCache
+        Dim obj_pool As IList(Of IGH_ObjectProxy) = GH_InstanceServer.ComponentServer.ObjectProxies
 
         Dim str_master As New StringBuilder(10000)
-        str_master.AppendLine(String.Format("// Grasshopper ({0}) Component Library", GH_GrasshopperPlugin.CurrentVersion.ToString))
+        str_master.AppendLine(String.Format("// Grasshopper ({0}) Component Library", Versioning.Version.ToString))
         str_master.AppendLine(String.Format("// Dump created on: {0}, {1}", Date.Now.ToLongDateString, Date.Now.ToLongTimeString))
         str_master.AppendLine("")
 
@@ -35,7 +35,7 @@ Public Class GH_GrasshopperComponentDumpCommand
         str_master.AppendLine("{")
         ' The pool is walked twice, first for visible and then for hidden components, so each
         ' component is listed exactly once.
-        For Each proxy As GH_ObjectProxy In obj_pool
+        For Each proxy As IGH_ObjectProxy In obj_pool
             If Not proxy.Exposure = GH_Exposure.hidden Then str_master.AppendLine(ComponentListDescription(proxy))
         Next
         str_master.AppendLine("}")
@@ -45,7 +45,7 @@ Public Class GH_GrasshopperComponentDumpCommand
 
         str_master.AppendLine("// Hidden components...")
         str_master.AppendLine("{")
-        For Each proxy As GH_ObjectProxy In obj_pool
+        For Each proxy As IGH_ObjectProxy In obj_pool
             If proxy.Exposure = GH_Exposure.hidden Then str_master.AppendLine(ComponentListDescription(proxy))
         Next
         str_master.AppendLine("}")
@@ -104,8 +104,8 @@ Public Class GH_GrasshopperComponentDumpCommand
 #End Region
 
 #Region "aux"
-    Private Function ComponentListDescription(ByVal proxy As GH_ObjectProxy) As String
-        Dim name As String = proxy.Name
+    Private Function ComponentListDescription(ByVal proxy As IGH_ObjectProxy) As String
+        Dim name As String = proxy.Desc.Name
         ' Names are fixed to 30 characters so the columns line up. Shorter names are padded with
         ' spaces. A longer name, say 35 characters, keeps 29 characters plus "…", giving 30.
         If name.Length < 30 Then
@@ -114,7 +114,7 @@ Public Class GH_GrasshopperComponentDumpCommand
             name = name.Substring(0, 29) & "…"
         End If
 
-        Return String.Format("  {0} :: {1}.{2} {{{3}}}", name, proxy.Category, proxy.SubCategory, proxy.Guid)
+        Return String.Format("  {0} :: {1}.{2} {{{3}}}", name, proxy.Desc.Category, proxy.Desc.SubCategory, proxy.Guid)
     End Function
 
 #End Region

@@ -40,14 +40,14 @@ Public Class GH_GrasshopperFlattenAllParametersCommand
 		For Each at As IGH_Attributes In GH_InstanceServer.ActiveCanvas.Document.Attributes
 
 			'Skip all non-param attributes
-			If (Not (TypeOf at.Owner Is IGH_Param)) Then
+			If (Not (TypeOf at.DocObject Is IGH_Param)) Then
 				Continue For
 			End If
 
-			Dim param As Grasshopper.Kernel.IGH_Param = CType(at.Owner, IGH_Param)
+			Dim param As Grasshopper.Kernel.IGH_Param = CType(at.DocObject, IGH_Param)
 			' Parameters already flattened are skipped, so the printed count covers only the ones
 			' changed here.
-			If (param.FlattenData = True) Then
+			If (param.DataMapping = GH_DataMapping.Flatten) Then
 				Continue For
 			End If
 
@@ -56,7 +56,7 @@ Public Class GH_GrasshopperFlattenAllParametersCommand
 				Continue For
 			End If
 
-			param.FlattenData = True
+			param.DataMapping = GH_DataMapping.Flatten
 			paramCount += 1
 		Next
 

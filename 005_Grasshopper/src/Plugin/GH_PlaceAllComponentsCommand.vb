@@ -31,7 +31,7 @@ Namespace Grasshopper.Plugin
     Private Sub EditorCloseHandler(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs)
 
       RemoveHandler GH_InstanceServer.DocumentEditor.FormClosed, AddressOf Me.EditorCloseHandler
-      GH_InstanceServer.DocumentEditor = Nothing
+      Instances.SetDocumentEditor(Nothing)
     End Sub
 #End Region
 
@@ -58,7 +58,7 @@ Namespace Grasshopper.Plugin
       Dim canvas As GH_Canvas = GH_InstanceServer.ActiveCanvas
       If canvas Is Nothing Then Return IRhinoCommand.result.failure
 
-      Dim nTotal As Integer = GH_InstanceServer.ComponentServer.ObjectProxyCache.Count
+      Dim nTotal As Integer = GH_InstanceServer.ComponentServer.ObjectProxies.Count
       ' Grid width is the rounded square root of the total count; for example, 200 entries give 14
       ' per row. With zero entries the loop never runs.
       Dim spacing As Integer = Convert.ToInt32(Math.Sqrt(nTotal))
@@ -73,14 +73,14 @@ Namespace Grasshopper.Plugin
 
         ' These three names are skipped. Skipped entries take no grid slot, so the grid stays
         ' packed.
-        If GH_InstanceServer.ComponentServer.ObjectProxyCache(i).Name = "Cluster" Then Continue For
-        If GH_InstanceServer.ComponentServer.ObjectProxyCache(i).Name = "Graph Mapper" Then Continue For
-        If GH_InstanceServer.ComponentServer.ObjectProxyCache(i).Name = "Panel" Then Continue For
+        If GH_InstanceServer.ComponentServer.ObjectProxies(i).Desc.Name = "Cluster" Then Continue For
+        If GH_InstanceServer.ComponentServer.ObjectProxies(i).Desc.Name = "Graph Mapper" Then Continue For
+        If GH_InstanceServer.ComponentServer.ObjectProxies(i).Desc.Name = "Panel" Then Continue For
 
         ' "row" steps along X and "col" along Y, 150 units apart. With 14 per row, the 15th placed
         ' object lands at (0, 150).
         Dim pt As Point = New Point(row * 150, col * 150)
-        canvas.InstantiateNewObject(GH_InstanceServer.ComponentServer.ObjectProxyCache(i).Guid, pt, False)
+        canvas.InstantiateNewObject(GH_InstanceServer.ComponentServer.ObjectProxies(i).Guid, pt, False)
 
 
         row = row + 1

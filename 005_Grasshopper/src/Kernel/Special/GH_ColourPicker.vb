@@ -248,7 +248,7 @@ Namespace Grasshopper.Kernel.Special
             MyBase.New(owner)
             ' No undo is pending until a grip press begins a drag.
             m_recordUndo = False
-            Pivot = Point.Empty
+            Pivot = PointF.Empty
             Bounds = New Rectangle(-100, -100, 200, 200)
         End Sub
 

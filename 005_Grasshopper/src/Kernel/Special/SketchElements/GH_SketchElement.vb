@@ -47,6 +47,18 @@ Namespace Grasshopper.Kernel.Special.SketchElements
     End Function
 
     ''' <summary>
+    ''' The outline of the element; Nothing when it has none.
+    ''' </summary>
+    Public Overridable ReadOnly Property GraphicsPath As GraphicsPath
+      Get
+        Return Nothing
+      End Get
+    End Property
+
+    Public Property Name As String Implements IGH_InstanceDescription.Name
+    Public Property Description As String Implements IGH_InstanceDescription.Description
+
+    ''' <summary>
     ''' This is an alias for Name, so both always hold the same value.
     ''' </summary>
     Public Property NickName As String Implements IGH_InstanceDescription.NickName

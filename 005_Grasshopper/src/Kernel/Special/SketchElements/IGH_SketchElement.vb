@@ -9,5 +9,6 @@ Namespace Grasshopper.Kernel.Special.SketchElements
 
     Function IsPickPoint(pt As PointF) As Boolean
     Function IsPickPoint(box As RectangleF, bCrossingBox As GH_PickBox) As Boolean
+    ReadOnly Property BoundingBox As RectangleF
   End Interface
 End Namespace
