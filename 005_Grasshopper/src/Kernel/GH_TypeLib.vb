@@ -9,6 +9,9 @@ Namespace Grasshopper.Kernel
   ''' </summary>
   Public Module GH_TypeLib
 
+    ''' <summary>The ids GetTypeId has made, one per type; it runs for every converted value.</summary>
+    Private ReadOnly m_typeIds As New Concurrent.ConcurrentDictionary(Of Type, Guid)
+
 #Region "standard types"
     Public t_bool As Type        = GetType(System.Boolean)
     Public t_byte As Type        = GetType(System.Byte)
@@ -352,6 +355,10 @@ Namespace Grasshopper.Kernel
     ''' id for every other type), the id is made from the type's assembly-qualified name.
     ''' </summary>
     Public Function GetTypeId(ByVal t As Type) As Guid
+      Return m_typeIds.GetOrAdd(t, AddressOf MakeTypeId)
+    End Function
+
+    Private Function MakeTypeId(ByVal t As Type) As Guid
       Dim id As Guid = t.GUID
       If id <> Guid.Empty Then Return id
       Using md5 As Security.Cryptography.MD5 = Security.Cryptography.MD5.Create()
