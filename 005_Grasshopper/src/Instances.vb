@@ -294,11 +294,15 @@ Namespace Grasshopper
       End Get
     End Property
     ''' <summary>
-    ''' Gets the chain that learns which objects follow each other, made on first use.
+    ''' Gets the chain that learns which objects follow each other, made on first use from the
+    ''' database in the settings folder (written back when the plug-in shuts down).
     ''' </summary>
     Public Shared ReadOnly Property MarkovChain As GH_MarkovChain
       Get
-        If m_markovChain Is Nothing Then m_markovChain = New GH_MarkovChain()
+        If m_markovChain Is Nothing Then
+          m_markovChain = New GH_MarkovChain()
+          m_markovChain.ReadFromDisc()
+        End If
         Return m_markovChain
       End Get
     End Property

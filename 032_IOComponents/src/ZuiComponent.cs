@@ -153,6 +153,17 @@ namespace IOComponents
     public virtual void VariableParameterMaintenance() { }
     #endregion
 
+    #region Top level
+    /// <summary>
+    /// The object at the top of this component's attributes (the component itself unless it is
+    /// nested in another object's attributes).
+    /// </summary>
+    protected IGH_ActiveObject TopLevelObject => Attributes?.GetTopLevel?.DocObject as IGH_ActiveObject ?? this;
+
+    /// <summary>Expires the solution of the top level object.</summary>
+    protected void ExpireTopSolution(bool recompute) => TopLevelObject.ExpireSolution(recompute);
+    #endregion
+
     #region Data access
     /// <summary>
     /// Reads the input named <paramref name="name"/>. An input that is not present, or that holds

@@ -371,4 +371,196 @@ internal static class UnsafeNativeMethods
   internal static bool ResetWindowPositions;
   internal static void CRhCommandsCallbacks_SetResetWindowPositions(bool reset) { ResetWindowPositions = reset; }
   #endregion
+
+  #region text window (the command line here)
+  /// <summary>The host's text window: the title and text go to the command line.</summary>
+  internal static void CRhinoTextOut_ShowDialog(string text, string title, bool modal)
+  {
+    Rhino.RhinoApp.WriteLine(title);
+    Rhino.RhinoApp.Write(text);
+  }
+  #endregion
+
+  #region string arrays
+  internal static void ON_StringArray_Append(IntPtr pStrings, string s) { Rhino.Runtime.InteropWrappers.ClassArrayString.FromPointer(pStrings)?.Add(s); }
+  internal static int ON_StringArray_Count(IntPtr pConstStrings) { return Rhino.Runtime.InteropWrappers.ClassArrayString.FromPointer(pConstStrings)?.Count ?? 0; }
+  /// <summary>Copies the string at the index into the string holder (empty when out of range).</summary>
+  internal static void ON_StringArray_Get(IntPtr pConstStrings, int index, IntPtr pStringHolder)
+  {
+    var items = Rhino.Runtime.InteropWrappers.ClassArrayString.FromPointer(pConstStrings)?.m_items;
+    Rhino.Runtime.InteropWrappers.StringWrapper.SetStringOnPointer(pStringHolder, items != null && index >= 0 && index < items.Count ? items[index] : string.Empty);
+  }
+  #endregion
+
+  #region insert command
+  internal enum InsertCommandArgsStringConsts { BlockName, BlockDescription, Url, UrlDescription, SourceArchive, AttributeValues }
+  internal enum InsertCommandArgsBoolConsts { DroppingFileOnRhino, InsertSourceArchive, PromptInsertionPoint, PromptRotation, PromptScale, SkipNestedLinkedDefinitions, UniformlyScale }
+  internal enum InsertCommandArgsIntConsts { InsertAs, LayerStyle, UpdateType, AttributeValueCount }
+  internal enum InsertCommandArgsPointConsts { InsertionPoint, Scale }
+
+  /// <summary>The host's insert command arguments: what the Insert dialog chose, read by the insert run.</summary>
+  sealed class InsertCommandArgs
+  {
+    public readonly Dictionary<InsertCommandArgsStringConsts, string> Strings = new Dictionary<InsertCommandArgsStringConsts, string>();
+    public readonly Dictionary<InsertCommandArgsBoolConsts, bool> Bools = new Dictionary<InsertCommandArgsBoolConsts, bool> { { InsertCommandArgsBoolConsts.PromptInsertionPoint, true }, { InsertCommandArgsBoolConsts.UniformlyScale, true } };
+    public readonly Dictionary<InsertCommandArgsIntConsts, int> Ints = new Dictionary<InsertCommandArgsIntConsts, int>();
+    public readonly Dictionary<InsertCommandArgsPointConsts, Rhino.Geometry.Point3d> Points = new Dictionary<InsertCommandArgsPointConsts, Rhino.Geometry.Point3d> { { InsertCommandArgsPointConsts.InsertionPoint, Rhino.Geometry.Point3d.Origin }, { InsertCommandArgsPointConsts.Scale, new Rhino.Geometry.Point3d(1, 1, 1) } };
+    public readonly List<string> AttributeValues = new List<string>();
+    public Guid BlockId;
+    /// <summary>Degrees about the world z axis.</summary>
+    public double Rotation;
+    public uint DocSerialNumber;
+    public GCHandle Handle;
+
+    public InsertCommandArgs CopyFrom(InsertCommandArgs other)
+    {
+      if (other == null) return this;
+      foreach (var kv in other.Strings) Strings[kv.Key] = kv.Value;
+      foreach (var kv in other.Bools) Bools[kv.Key] = kv.Value;
+      foreach (var kv in other.Ints) Ints[kv.Key] = kv.Value;
+      foreach (var kv in other.Points) Points[kv.Key] = kv.Value;
+      AttributeValues.Clear(); AttributeValues.AddRange(other.AttributeValues);
+      BlockId = other.BlockId; Rotation = other.Rotation; DocSerialNumber = other.DocSerialNumber;
+      return this;
+    }
+  }
+
+  static InsertCommandArgs InsertArgs(IntPtr p) { return p == IntPtr.Zero ? null : GCHandle.FromIntPtr(p).Target as InsertCommandArgs; }
+
+  internal static IntPtr CRhinoInsertCommandArgs_New(IntPtr pConstSource)
+  {
+    var args = new InsertCommandArgs().CopyFrom(InsertArgs(pConstSource));
+    args.Handle = GCHandle.Alloc(args);
+    return GCHandle.ToIntPtr(args.Handle);
+  }
+  internal static void CRhinoInsertCommandArgs_Delete(IntPtr p) { var args = InsertArgs(p); if (args != null && args.Handle.IsAllocated) args.Handle.Free(); }
+  internal static void CRhinoInsertCommandArgs_CopyFrom(IntPtr pConstSource, IntPtr pDest) { InsertArgs(pDest)?.CopyFrom(InsertArgs(pConstSource)); }
+  internal static void CRhinoInsertCommandArgs_GetString(IntPtr p, IntPtr pStringHolder, InsertCommandArgsStringConsts which)
+  {
+    string value = null;
+    var args = InsertArgs(p);
+    if (args != null) args.Strings.TryGetValue(which, out value);
+    Rhino.Runtime.InteropWrappers.StringWrapper.SetStringOnPointer(pStringHolder, value ?? string.Empty);
+  }
+  /// <summary>Sets a string; for AttributeValues, appends one.</summary>
+  internal static void CRhinoInsertCommandArgs_SetString(IntPtr p, string value, InsertCommandArgsStringConsts which)
+  {
+    var args = InsertArgs(p);
+    if (args == null) return;
+    if (which == InsertCommandArgsStringConsts.AttributeValues) args.AttributeValues.Add(value ?? string.Empty);
+    else args.Strings[which] = value;
+  }
+  internal static void CRhinoInsertCommandArgs_GetStringWithIndex(IntPtr p, IntPtr pStringHolder, InsertCommandArgsStringConsts which, int index)
+  {
+    var list = InsertArgs(p)?.AttributeValues;
+    Rhino.Runtime.InteropWrappers.StringWrapper.SetStringOnPointer(pStringHolder, which == InsertCommandArgsStringConsts.AttributeValues && list != null && index >= 0 && index < list.Count ? list[index] : string.Empty);
+  }
+  internal static bool CRhinoInsertCommandArgs_GetBool(IntPtr p, bool defaultValue, InsertCommandArgsBoolConsts which)
+  {
+    var args = InsertArgs(p);
+    return args != null && args.Bools.TryGetValue(which, out var value) ? value : defaultValue;
+  }
+  internal static void CRhinoInsertCommandArgs_SetBool(IntPtr p, bool value, InsertCommandArgsBoolConsts which) { var args = InsertArgs(p); if (args != null) args.Bools[which] = value; }
+  internal static int CRhinoInsertCommandArgs_GetInt(IntPtr p, int defaultValue, InsertCommandArgsIntConsts which)
+  {
+    var args = InsertArgs(p);
+    if (args == null) return defaultValue;
+    if (which == InsertCommandArgsIntConsts.AttributeValueCount) return args.AttributeValues.Count;
+    return args.Ints.TryGetValue(which, out var value) ? value : defaultValue;
+  }
+  internal static void CRhinoInsertCommandArgs_SetInt(IntPtr p, int value, InsertCommandArgsIntConsts which) { var args = InsertArgs(p); if (args != null) args.Ints[which] = value; }
+  internal static void CRhinoInsertCommandArgs_GetPoint(IntPtr p, ref Rhino.Geometry.Point3d point, InsertCommandArgsPointConsts which)
+  {
+    var args = InsertArgs(p);
+    if (args != null && args.Points.TryGetValue(which, out var value)) point = value;
+  }
+  internal static void CRhinoInsertCommandArgs_SetPoint(IntPtr p, Rhino.Geometry.Point3d point, InsertCommandArgsPointConsts which) { var args = InsertArgs(p); if (args != null) args.Points[which] = point; }
+  internal static Guid CRhinoInsertCommandArgs_GetBlockId(IntPtr p) { return InsertArgs(p)?.BlockId ?? Guid.Empty; }
+  internal static void CRhinoInsertCommandArgs_SetBlockId(IntPtr p, Guid id) { var args = InsertArgs(p); if (args != null) args.BlockId = id; }
+  internal static double CRhinoInsertCommandArgs_GetRotation(IntPtr p) { return InsertArgs(p)?.Rotation ?? 0; }
+  internal static void CRhinoInsertCommandArgs_SetRotation(IntPtr p, double degrees) { var args = InsertArgs(p); if (args != null) args.Rotation = degrees; }
+  internal static uint CRhinoInsertCommandArgs_DocSerialNumber(IntPtr p) { return InsertArgs(p)?.DocSerialNumber ?? 0; }
+  internal static void CRhinoInsertCommandArgs_SetDocSerialNumber(IntPtr p, uint serialNumber) { var args = InsertArgs(p); if (args != null) args.DocSerialNumber = serialNumber; }
+
+  /// <summary>
+  /// The host's insert run on the arguments (the Insert dialog's choices, or its defaults when
+  /// scripted, where the block name is asked first): asks for the insertion point, scale and
+  /// rotation the arguments leave to a prompt, then adds the block instance (with its attribute
+  /// values as user text), or copies of the block's objects (grouped for objects in a group; the
+  /// modes are 0 block, 1 objects in a group, 2 objects). Answers a command result.
+  /// </summary>
+  internal static int CRhinoInsertCommand_Run(IntPtr pArgs, bool interactive)
+  {
+    var a = InsertArgs(pArgs);
+    var doc = a == null ? null : Rhino.RhinoDoc.FromRuntimeSerialNumber(a.DocSerialNumber) ?? Rhino.RhinoDoc.ActiveDoc;
+    if (a == null || doc == null) return (int)Rhino.Commands.Result.Failure;
+    a.Strings.TryGetValue(InsertCommandArgsStringConsts.BlockName, out var blockName);
+    if (!interactive)
+    {
+      var name = blockName ?? string.Empty;
+      var rc = Rhino.Input.RhinoGet.GetString("Name of block to insert", false, ref name);
+      if (rc != Rhino.Commands.Result.Success) return (int)rc;
+      if (!string.Equals(name, blockName, StringComparison.OrdinalIgnoreCase)) { blockName = name; a.BlockId = Guid.Empty; }
+    }
+    var idef = a.BlockId != Guid.Empty ? doc.InstanceDefinitions.Find(a.BlockId, true) : null;
+    idef = idef ?? doc.InstanceDefinitions.Find(blockName ?? string.Empty);
+    if (idef == null || idef.IsDeleted)
+    {
+      a.Bools.TryGetValue(InsertCommandArgsBoolConsts.InsertSourceArchive, out var fromFile);
+      a.Strings.TryGetValue(InsertCommandArgsStringConsts.SourceArchive, out var file);
+      Rhino.RhinoApp.WriteLine(fromFile ? string.Format("Unable to read \"{0}\".", file) : string.Format("Block \"{0}\" not found.", blockName));
+      return (int)Rhino.Commands.Result.Failure;
+    }
+    a.Strings[InsertCommandArgsStringConsts.BlockName] = idef.Name;
+    a.BlockId = idef.Id;
+
+    var point = a.Points[InsertCommandArgsPointConsts.InsertionPoint];
+    if (a.Bools.TryGetValue(InsertCommandArgsBoolConsts.PromptInsertionPoint, out var promptPoint) && promptPoint)
+    {
+      var rc = Rhino.Input.RhinoGet.GetPoint("Insertion point", false, out point);
+      if (rc != Rhino.Commands.Result.Success) return (int)rc;
+      a.Points[InsertCommandArgsPointConsts.InsertionPoint] = point;
+    }
+    var scale = a.Points[InsertCommandArgsPointConsts.Scale];
+    if (a.Bools.TryGetValue(InsertCommandArgsBoolConsts.PromptScale, out var promptScale) && promptScale)
+    {
+      double factor = scale.X;
+      var rc = Rhino.Input.RhinoGet.GetNumber("Scale factor", false, ref factor);
+      if (rc != Rhino.Commands.Result.Success) return (int)rc;
+      a.Points[InsertCommandArgsPointConsts.Scale] = scale = new Rhino.Geometry.Point3d(factor, factor, factor);
+    }
+    if (a.Bools.TryGetValue(InsertCommandArgsBoolConsts.PromptRotation, out var promptRotation) && promptRotation)
+    {
+      var rc = Rhino.Input.RhinoGet.GetNumber("Rotation angle", false, ref a.Rotation);
+      if (rc != Rhino.Commands.Result.Success) return (int)rc;
+    }
+
+    var xform = Rhino.Geometry.Transform.Translation(new Rhino.Geometry.Vector3d(point))
+      * Rhino.Geometry.Transform.Rotation(Rhino.RhinoMath.ToRadians(a.Rotation), Rhino.Geometry.Point3d.Origin)
+      * Rhino.Geometry.Transform.Scale(Rhino.Geometry.Plane.WorldXY, scale.X, scale.Y, scale.Z);
+    a.Ints.TryGetValue(InsertCommandArgsIntConsts.InsertAs, out var insertAs);
+    if (insertAs == 0)
+    {
+      var attributes = doc.CreateDefaultAttributes();
+      var fields = Rhino.Runtime.TextFields.GetInstanceAttributeFields(idef);
+      for (int i = 0; i < fields.Length && i < a.AttributeValues.Count; i++)
+        attributes.SetUserString(fields[i].Key, a.AttributeValues[i]);
+      if (doc.Objects.AddInstanceObject(idef.Index, xform, attributes) == Guid.Empty) return (int)Rhino.Commands.Result.Failure;
+    }
+    else
+    {
+      var ids = new List<Guid>();
+      foreach (var obj in idef.GetObjects())
+      {
+        var geometry = obj.Geometry?.Duplicate();
+        if (geometry == null || !geometry.Transform(xform)) continue;
+        ids.Add(doc.Objects.Add(geometry, obj.Attributes));
+      }
+      if (ids.Count == 0) return (int)Rhino.Commands.Result.Failure;
+      if (insertAs == 1) doc.Groups.Add(ids);
+    }
+    doc.Views.Redraw();
+    return (int)Rhino.Commands.Result.Success;
+  }
+  #endregion
 }

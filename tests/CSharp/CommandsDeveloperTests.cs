@@ -478,5 +478,162 @@ namespace Tests
         Assert.Equal(new Point3d(2, 2, 0), rest.GetBoundingBox(true).Max);
       }
     }
+    [Fact]
+    public void CustomGripsPlumbingPassesEveryCheck()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("TestCustomGripsPlumbing");
+        Assert.Contains("TestCustomGripsPlumbing: all 41 checks passed", s.Text);
+        Assert.DoesNotContain("FAIL", s.Text);
+        // Its test objects are deleted again.
+        Assert.Empty(s.Doc.Objects);
+      }
+    }
+
+    [Fact]
+    public void CustomGripsShowLeavesASurfaceAndACurveWithTheirOwnGrips()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("TestCustomGripsShow");
+        Assert.Contains("Command TestCustomGripsShow: Success", s.Text);
+        var brep = s.Doc.Objects.OfType<BrepObject>().Single();
+        var curve = s.Doc.Objects.OfType<CurveObject>().Single();
+        var surfaceGrips = brep.GetGrips();
+        Assert.Equal(16, surfaceGrips.Length);
+        Assert.All(surfaceGrips, g => Assert.IsAssignableFrom<Rhino.DocObjects.Custom.CustomGripObject>(g));
+        // Grip 5 is control point (1,1) of the raised 4x4 patch: 0.6 * -0.5 * -0.5.
+        Assert.Equal(new Point3d(1, 1, 0.15), surfaceGrips[5].CurrentLocation);
+        Assert.Equal(9, surfaceGrips[5].NeighborGrip(1, 0, 0, false).Index);
+        Assert.Equal(4, curve.GetGrips().Length);
+      }
+    }
+    [Fact]
+    public void BboxOverrideAddsACustomCurveWhoseBoxGrowsTheExtents()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = s.Doc.Objects.AddLine(new Point3d(0, 0, 0), new Point3d(10, 0, 0));
+        s.Run("TestBboxOverride " + id);
+        var custom = s.Doc.Objects.OfType<Commands.Commands.Developer.MyCurveObject>().Single();
+        Assert.Equal(10.0, custom.CurveGeometry.GetLength(), 9);
+        // A tenth of the length is added at each end along x; the flat axes get nothing.
+        var bb = s.Doc.Objects.BoundingBox;
+        Assert.Equal(new Point3d(-1, 0, 0), bb.Min);
+        Assert.Equal(new Point3d(11, 0, 0), bb.Max);
+      }
+    }
+    [Fact]
+    public void BrepBooleanDemoNamesEachResultsInputsAndAddsTheSurvivors()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("TestBrepBooleanDemo");
+        Assert.Contains("Unchanged  Untouched     no cutter reached it", s.Text);
+        Assert.Contains("Modified   Notched       cut by cutter 0", s.Text);
+        Assert.Contains("consumed   Swallowed  (named by no result)", s.Text);
+        Assert.Contains("Modified   built from input(s) 0,1  (merged)", s.Text);
+        // The notched box lost the quarter the cutter overlapped.
+        var notched = s.Doc.Objects.Single(o => o.Attributes.Name == "Notched (Modified)").Geometry as Brep;
+        Assert.Equal(7.0, notched.GetVolume(), 6);
+        Assert.Equal(2, s.Doc.Objects.Count());
+      }
+    }
+
+    [Fact]
+    public void BooleanUnionKeepsTheFarShellOfATwoShellInput()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("TestBooleanUnionDropsShell");
+        Assert.Contains("result: 2 brep(s)", s.Text);
+        Assert.Contains("far shell survived", s.Text);
+        var volumes = s.Doc.Objects.Select(o => ((Brep)o.Geometry).GetVolume()).OrderBy(v => v).ToArray();
+        Assert.Equal(new[] { 1.0, 1.5 }, volumes.Select(v => Math.Round(v, 6)));
+      }
+    }
+
+    [Fact]
+    public void BooleanSplitCutsTheBarIntoThreePieces()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("TestBooleanSplitManyOutputs");
+        Assert.Contains("1 input bar -> 3 output brep(s)", s.Text);
+        var spans = s.Doc.Objects.Select(o => o.Geometry.GetBoundingBox(true)).Select(b => (b.Min.X, b.Max.X)).OrderBy(x => x.Item1).ToArray();
+        Assert.Equal(new[] { (0.0, 4.0), (4.0, 6.0), (6.0, 10.0) }, spans);
+      }
+    }
+    [Fact]
+    public void DecalsAreAddedMovedAndReportedOnTheObject()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = s.Doc.Objects.AddBrep(Brep.CreateFromBox(new BoundingBox(0, 0, 0, 1, 1, 1)));
+        s.Run("TestDecals " + id);
+        var decal = s.Doc.Objects.FindId(id).Attributes.Decals.Single();
+        Assert.Equal(Rhino.Render.DecalMapping.Planar, decal.Mapping);
+        // The decal shows the wood texture the command added to the document.
+        var wood = s.Doc.RenderTextures.Single();
+        Assert.Equal(Rhino.Render.ContentUuids.WoodTextureType, wood.TypeId);
+        Assert.Equal(wood.Id, decal.TextureInstanceId);
+        uint crc = decal.CRC;
+        // Each decal moves one unit along x; the textures are added beside.
+        s.Run("TestDecalsDotNet " + id);
+        var moved = s.Doc.Objects.FindId(id).Attributes.Decals.Single();
+        Assert.Equal(new Point3d(1, 0, 0), moved.Origin);
+        Assert.Equal(3, s.Doc.RenderTextures.Count());
+        Assert.NotEqual(crc, moved.CRC);
+        s.Run("TestDecalOwnership " + id);
+        Assert.Contains("CRC:        " + moved.CRC, s.Text);
+        Assert.Contains("Mapping:    Planar", s.Text);
+        Assert.Contains("Origin:     1,0,0", s.Text);
+      }
+    }
+    [Fact]
+    public void PurgeStatisticsCountsEachTableAndKeepsWhatIsInUse()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        int used = s.Doc.Layers.Add("Kept", System.Drawing.Color.Blue);
+        s.Doc.Objects.AddPoint(new Point3d(1, 2, 3), new ObjectAttributes { LayerIndex = used });
+        s.Run("TestBillPurgeStatistics");
+        Assert.Contains("TestBillPurgeStatistics: ALL PASS", s.Text);
+        Assert.DoesNotContain("FAIL", s.Text.Replace("FAILED", ""));
+        // The layer holding a point is in use, so every purge left it.
+        Assert.Equal("Kept", s.Doc.Layers.FindIndex(used).Name);
+        Assert.False(s.Doc.Layers.FindIndex(used).IsDeleted);
+        Assert.Single(s.Doc.Objects);
+      }
+    }
+    [Fact]
+    public void Test76450ImportsTheMaterialFileOntoLayersOneAndTwo()
+    {
+      // The command reads its material from a fixed path (relative here, as it names a drive).
+      const string path = "C:/Users/sampleuser/Desktop/Things/Aurelia.rmtl";
+      using (var s = new CommandsTests.Session())
+      {
+        s.Doc.Layers.Add("One", System.Drawing.Color.Red);
+        s.Doc.Layers.Add("Two", System.Drawing.Color.Green);
+        if (System.IO.File.Exists(path)) System.IO.File.Delete(path);
+        s.Run("Test76450");
+        Assert.Contains("Command Test76450: Failure", s.Text);
+        Assert.Empty(s.Doc.RenderMaterials);
+        var saved = Rhino.Render.RenderMaterial.CreateBasicMaterial(new Material { Name = "Aurelia" });
+        System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(path));
+        try
+        {
+          Assert.True(saved.SaveToFile(path, Rhino.Render.RenderContent.EmbedFilesChoice.NeverEmbed));
+          s.Run("Test76450");
+          Assert.Contains("Command Test76450: Success", s.Text);
+          var imported = s.Doc.RenderMaterials.Single();
+          Assert.Equal("Aurelia", imported.Name);
+          foreach (var i in new[] { 1, 2 })
+            Assert.Equal(imported.Id, s.Doc.Materials[s.Doc.Layers.FindIndex(i).RenderMaterialIndex].RenderMaterialInstanceId);
+        }
+        finally { System.IO.Directory.Delete("C:", true); }
+      }
+    }
   }
 }

@@ -503,5 +503,81 @@ namespace Tests
         Assert.Contains("Command PopupToolbar: Success", s.Text);
       }
     }
+    static Rhino.UI.Internal.TabPanels.TabPanelCollection DragStrengthContainer()
+    {
+      return Rhino.UI.Internal.TabPanels.TabPanelCollections.FromName("Drag Strength");
+    }
+
+    [Fact]
+    public void ContainersListsAndShowsAContainerByName()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("-Containers List Show \"drag strength\" Show \"\"");
+        Assert.Contains("Drag Strength\n\tPanel:\tDrag Strength", s.Text.Replace("\r", ""));
+        Assert.Contains("Container 'Drag Strength' shown", s.Text);
+        Assert.True(DragStrengthContainer().State(s.Doc).IsVisible);
+        // Enter toggles; an unknown name fails the command.
+        s.Run("-Containers Show \"Drag Strength\" \"\" \"\"");
+        Assert.False(DragStrengthContainer().IsVisible);
+        s.Run("-Containers Show Nowhere");
+        Assert.Contains("Container not found", s.Text);
+        Assert.Contains("Command Containers: Failure", s.Text);
+      }
+    }
+
+    [Fact]
+    public void ShowContainersShowsAndHidesByDockBarId()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = DragStrengthContainer().DockBarId;
+        s.Run("-ShowContainers " + id + " Show");
+        Assert.True(DragStrengthContainer().IsVisible);
+        s.Run("-ShowContainers " + id + " Hide");
+        Assert.False(DragStrengthContainer().IsVisible);
+        Assert.Contains("Container 'Drag Strength' hidden", s.Text);
+      }
+    }
+
+    [Fact]
+    public void CloseAllContainersAndDockBarsHideOnlyAfterThreeYeses()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        Rhino.UI.Internal.TabPanels.TabPanelDockBars.Show(s.Doc, DragStrengthContainer().DockBarId, true);
+        s.Run("CloseAllContainers Yes Yes No");
+        Assert.True(DragStrengthContainer().IsVisible);
+        s.Run("CloseAllContainers Yes Yes Yes");
+        Assert.False(DragStrengthContainer().IsVisible);
+        // The command line's own bar stays when every dock bar closes.
+        Rhino.UI.Internal.TabPanels.TabPanelDockBars.Show(s.Doc, DragStrengthContainer().DockBarId, true);
+        s.Run("CloseAllDockBars Yes Yes Yes");
+        Assert.False(DragStrengthContainer().IsVisible);
+        bool commandBarShown = false;
+        Rhino.UI.Internal.TabPanels.TabPanelDockBars.Enumerate((id, bar) => { if (bar.IsCommandDockBar) commandBarShown = bar.Visible(s.Doc); });
+        Assert.True(commandBarShown);
+      }
+    }
+
+    [Fact]
+    public void DockBarsBrowserShowsTheCheckedBarsOnOk()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        EventHandler<ShowingEventArgs> check = (sender, e) =>
+        {
+          if (!(e.Widget is Rhino.UI.Forms.CommandDialog dialog)) return;
+          var box = ((StackLayout)dialog.Content).Items.Select(i => i.Control).OfType<CheckBox>().First(b => b.Text == "Drag Strength");
+          box.Checked = true;
+          dialog.OkButton.PerformClick();
+        };
+        HeadlessPlatform.Showing += check;
+        try { s.Run("DockBars"); }
+        finally { HeadlessPlatform.Showing -= check; }
+        Assert.Contains("Command DockBars: Success", s.Text);
+        Assert.True(DragStrengthContainer().IsVisible);
+      }
+    }
   }
 }

@@ -112,5 +112,275 @@ namespace Tests
         Assert.Contains("Command SubDTorus: Cancel", s.Text);
       }
     }
+    static object Get(object o, string name) => o.GetType().GetProperty(name).GetValue(o);
+    static object Call(object o, string name, params object[] args) => o.GetType().GetMethod(name).Invoke(o, args);
+
+    /// <summary>The Annotation Styles page of Document Properties on the document, made active.</summary>
+    static Rhino.UI.OptionsDialogPage StylesPage(Rhino.RhinoDoc doc)
+    {
+      var type = typeof(Commands.Commands.PointCommand).Assembly.GetType("Commands.UI.AnnotationStyles.StylesOptionsDialogPage");
+      var page = (Rhino.UI.OptionsDialogPage)System.Activator.CreateInstance(type, doc);
+      Assert.IsAssignableFrom<Eto.Forms.Panel>(page.PageControl);
+      Assert.True(page.OnActivate(true));
+      return page;
+    }
+
+    /// <summary>Answers the next modal dialog of the given type with the action, while the body runs.</summary>
+    static void Answering(string dialog, System.Action<Eto.Widget> answer, System.Action body)
+    {
+      System.EventHandler<Eto.Headless.ShowingEventArgs> showing = (sender, e) => { if (e.Widget?.GetType().Name == dialog) answer(e.Widget); };
+      Eto.Headless.HeadlessPlatform.Showing += showing;
+      try { body(); }
+      finally { Eto.Headless.HeadlessPlatform.Showing -= showing; }
+    }
+
+    static void Click(Eto.Widget dialog, string button) => ((Eto.Forms.Button)Get(dialog, button)).PerformClick();
+
+    [Fact]
+    public void AnnotationStylesPageMakesEditsAndDeletesAStyleOnApply()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var page = StylesPage(s.Doc);
+        var styles = Get(page, "StylesViewModel");
+
+        // New: a copy of the current style under the typed name, in the document once applied.
+        Answering("NewStyleDialog", d => { ((Eto.Forms.TextBox)Get(d, "NameTextBox")).Text = "Arch"; Click(d, "OkButton"); },
+          () => Call(styles, "CreateNewStyle"));
+        Assert.Null(s.Doc.DimStyles.FindName("Arch"));
+        Assert.True(page.OnApply());
+        var arch = s.Doc.DimStyles.FindName("Arch");
+        Assert.NotNull(arch);
+
+        // Edit: the style opens in a child page; its settings reach the table on Apply.
+        var items = (System.Collections.IList)Get(styles, "AnnotationStyles");
+        var style = items.Cast<object>().Single(i => (string)Get(i, "Name") == "Arch");
+        styles.GetType().GetProperty("SelectedObjects").SetValue(styles, new[] { style });
+        Call(styles, "EditSelectedStyle");
+        var child = Assert.Single(page.Children);
+        Assert.Equal("Arch", child.LocalPageTitle);
+        Assert.Equal("WindowsStylePanel", child.PageControl.GetType().Name);
+        style.GetType().GetProperty("TextHeight").SetValue(style, 2.5);
+        Assert.NotEqual(2.5, s.Doc.DimStyles.FindName("Arch").TextHeight);
+        Assert.True(page.OnApply());
+        Assert.Equal(2.5, s.Doc.DimStyles.FindName("Arch").TextHeight);
+        Assert.Equal(arch.Id, s.Doc.DimStyles.FindName("Arch").Id);
+
+        // Delete, confirmed: gone from the list at once, from the document on Apply.
+        Answering("ConfirmDeleteDialog", d => Click(d, "OkButton"), () => Call(styles, "DeleteSelectedItems"));
+        Assert.DoesNotContain(style, items.Cast<object>());
+        Assert.True(page.OnApply());
+        Assert.Null(s.Doc.DimStyles.FindName("Arch"));
+      }
+    }
+    [Fact]
+    public void AnnotationStylesPageKeepsUsedStylesUnlessTickedAndRefusesATakenName()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Doc.DimStyles.Add("Used");
+        s.Doc.Objects.AddText(TextEntity.Create("note", Plane.WorldXY, s.Doc.DimStyles.FindName("Used"), false, 0, 0));
+        var page = StylesPage(s.Doc);
+        var styles = Get(page, "StylesViewModel");
+        var items = (System.Collections.IList)Get(styles, "AnnotationStyles");
+        Assert.Equal(2, items.Count);
+
+        // A new style may not take a name the document has: the dialog stays open with the error.
+        string error = null;
+        Answering("NewStyleDialog", d =>
+        {
+          ((Eto.Forms.TextBox)Get(d, "NameTextBox")).Text = "Used";
+          Click(d, "OkButton");
+          error = (string)Get(d, "Error");
+          Click(d, "CancelButton");
+        }, () => Call(styles, "CreateNewStyle"));
+        Assert.Equal("An annotation style with this name already exists.", error);
+        Assert.Equal(2, items.Count);
+
+        // A style an annotation uses is deleted only when ticked in the confirmation.
+        var used = items.Cast<object>().Single(i => (string)Get(i, "Name") == "Used");
+        styles.GetType().GetProperty("SelectedObjects").SetValue(styles, new[] { used });
+        Answering("ConfirmDeleteDialog", d => Click(d, "OkButton"), () => Call(styles, "DeleteSelectedItems"));
+        Assert.Contains(used, items.Cast<object>());
+        Answering("ConfirmDeleteDialog", d =>
+        {
+          ((System.Collections.Generic.IEnumerable<Eto.Forms.CheckBox>)Get(d, "InUseCheckBoxes")).Single().Checked = true;
+          Click(d, "OkButton");
+        }, () => Call(styles, "DeleteSelectedItems"));
+        Assert.DoesNotContain(used, items.Cast<object>());
+        Assert.True(page.OnApply());
+        Assert.Null(s.Doc.DimStyles.FindName("Used"));
+        Assert.Equal(1, s.Doc.DimStyles.ActiveCount);
+      }
+    }
+    static string YakFile(string folder, string name, string version)
+    {
+      var path = System.IO.Path.Combine(folder, name + "-" + version + "-rh8_0-any.yak");
+      using (var zip = System.IO.Compression.ZipFile.Open(path, System.IO.Compression.ZipArchiveMode.Create))
+      using (var writer = new System.IO.StreamWriter(zip.CreateEntry("manifest.yml").Open()))
+        writer.Write("name: " + name + "\nversion: " + version + "\n");
+      return path;
+    }
+
+    [Fact]
+    public void PackageManagerInstallsAPackageFileAndCleansUpTheOlderVersion()
+    {
+      var manager = typeof(Commands.Commands.PointCommand).Assembly.GetType("Commands.Commands.PackageManager");
+      var temp = System.IO.Directory.CreateDirectory(System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.IO.Path.GetRandomFileName())).FullName;
+      var installedFolder = System.IO.Path.Combine(Rhino.Runtime.HostUtils.AutoInstallPlugInFolder(true), "c7demo-pkg");
+      try
+      {
+        object[] Install(string file)
+        {
+          var args = new object[] { file, null, null, null, null };
+          args = new object[] { manager.GetMethod("InstallPackageFromFile").Invoke(null, args), args[1], args[2], args[3], args[4] };
+          return args;
+        }
+        var rc = Install(YakFile(temp, "c7demo-pkg", "1.2.0"));
+        Assert.Equal(new object[] { true, "c7demo-pkg", true, "c7demo-pkg", "rh8_0-any" }, rc);
+        Assert.True(System.IO.File.Exists(System.IO.Path.Combine(installedFolder, "1.2.0", "manifest.yml")));
+        Assert.Equal(true, Install(YakFile(temp, "c7demo-pkg", "1.1.0"))[0]);
+
+        // A file that is not a package is refused.
+        var text = System.IO.Path.Combine(temp, "notes.txt");
+        System.IO.File.WriteAllText(text, "x");
+        Assert.Equal(false, Install(text)[0]);
+
+        manager.GetMethod("CleanUpPackages").Invoke(null, null);
+        Assert.Equal(new[] { "1.2.0" }, System.IO.Directory.GetDirectories(installedFolder).Select(System.IO.Path.GetFileName));
+      }
+      finally
+      {
+        System.IO.Directory.Delete(temp, true);
+        if (System.IO.Directory.Exists(installedFolder)) System.IO.Directory.Delete(installedFolder, true);
+      }
+    }
+    [Fact]
+    public void InsertPlacesTheBlockScriptedOrItsObjectsFromTheDialog()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Doc.InstanceDefinitions.Add("Box", "a unit box", Point3d.Origin, new GeometryBase[] { new Box(Plane.WorldXY, new Interval(0, 1), new Interval(0, 1), new Interval(0, 1)).ToBrep() });
+
+        // Scripted: the block's name and the insertion point are typed.
+        s.Run("-Insert Box 5,0,0");
+        var instance = Assert.IsType<InstanceObject>(Assert.Single(s.Doc.Objects));
+        Assert.Equal("Box", instance.InstanceDefinition.Name);
+        Assert.Equal(new Point3d(5, 0, 0), instance.InsertionPoint);
+
+        s.Run("-Insert Missing");
+        Assert.Contains("Block \"Missing\" not found.", s.Text);
+        Assert.Contains("Command Insert: Failure", s.Text);
+
+        // Interactive: the dialog's choices (objects, at a typed point, twice the size).
+        System.EventHandler<Eto.Headless.ShowingEventArgs> ok = (sender, e) =>
+        {
+          if (!(e.Widget is Rhino.UI.Forms.CommandDialog dialog)) return;
+          var model = dialog.DataContext;
+          Assert.Equal("Box", Get(model, "BlockName"));
+          Assert.Equal("a unit box", Get(model, "BlockDescription"));
+          var insertAs = model.GetType().GetProperty("InsertAs");
+          insertAs.SetValue(model, System.Enum.Parse(insertAs.PropertyType, "Objects"));
+          model.GetType().GetProperty("PromptInsertionPoint").SetValue(model, false);
+          model.GetType().GetProperty("InsertionPointY").SetValue(model, 10.0);
+          model.GetType().GetProperty("ScaleX").SetValue(model, 2.0);
+          dialog.OkButton.PerformClick();
+        };
+        Eto.Headless.HeadlessPlatform.Showing += ok;
+        try { s.Run("Insert"); }
+        finally { Eto.Headless.HeadlessPlatform.Showing -= ok; }
+        var copy = Assert.Single(s.Doc.Objects, o => !(o is InstanceObject));
+        var box = copy.Geometry.GetBoundingBox(true);
+        Assert.Equal(new Point3d(0, 10, 0), box.Min);
+        Assert.Equal(new Point3d(2, 12, 2), box.Max);
+      }
+    }
+    [Fact]
+    public void BlockPropertiesDialogRefusesATakenNameAndWritesTheChoicesBack()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Doc.InstanceDefinitions.Add("Box", "", Point3d.Origin, new GeometryBase[] { new Point(Point3d.Origin) });
+        var asm = typeof(Commands.Commands.PointCommand).Assembly;
+        var argsType = asm.GetType("Commands.Commands.InsertCommandArguments");
+        var args = System.Activator.CreateInstance(argsType);
+        argsType.GetProperty("DocumentId").SetValue(args, s.Doc.RuntimeSerialNumber);
+        argsType.GetProperty("BlockName").SetValue(args, "Box");
+        var pointer = (System.IntPtr)argsType.GetProperty("NonConstPointer", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).GetValue(args);
+        var hook = (System.Delegate)asm.GetType("Commands.Commands.ShowBlockProperties").GetField("ShowBlockPropertiesWindow", System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.NonPublic).GetValue(null);
+
+        var errors = new System.Collections.Generic.List<string>();
+        System.EventHandler<Eto.Headless.ShowingEventArgs> answer = (sender, e) =>
+        {
+          if (e.Widget == null) { errors.Add(e.Text); return; } // the message box
+          if (!(e.Widget is Rhino.UI.Forms.CommandDialog dialog)) return;
+          var model = dialog.DataContext;
+          dialog.OkButton.PerformClick(); // "Box" is taken: the dialog stays
+          model.GetType().GetProperty("BlockName").SetValue(model, "Part");
+          model.GetType().GetProperty("UpdateType").SetValue(model, InstanceDefinitionUpdateType.Linked);
+          dialog.OkButton.PerformClick();
+        };
+        Eto.Headless.HeadlessPlatform.Showing += answer;
+        int rc;
+        try { rc = (int)hook.DynamicInvoke(System.IntPtr.Zero, pointer); }
+        finally { Eto.Headless.HeadlessPlatform.Showing -= answer; }
+        Assert.Equal((int)Rhino.Commands.Result.Success, rc);
+        Assert.Equal(new[] { "A block named \"Box\" already exists." }, errors);
+        Assert.Equal("Part", argsType.GetProperty("BlockName").GetValue(args));
+        Assert.Equal(InstanceDefinitionUpdateType.Linked, argsType.GetProperty("UpdateType").GetValue(args));
+        ((System.IDisposable)args).Dispose();
+      }
+    }
+    [Fact]
+    public void EditOptionsListsTheSettingsAndStoresAnEditedValueInItsType()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var section = Rhino.PersistentSettings.RhinoAppSettings.AddChild("EditOptionsProbe");
+        section.SetInteger("Width", 5);
+        s.Run("-EditOptions");
+        Assert.Contains("EditOptionsProbe.Width = 5", s.Text);
+
+        // The Advanced page's model: found by search, edited in place.
+        var vm = System.Activator.CreateInstance(typeof(Commands.Commands.PointCommand).Assembly.GetType("Commands.ViewModels.EditOptionsViewModel"));
+        Assert.True((bool)Call(vm, "OnActivate", true));
+        vm.GetType().GetProperty("SearchText").SetValue(vm, "editoptionsprobe");
+        var setting = Assert.Single(((System.Collections.IEnumerable)Get(vm, "Settings")).Cast<object>());
+        var value = setting.GetType().GetProperty("Value");
+        value.SetValue(setting, "7");
+        Assert.Equal(7, section.GetInteger("Width"));
+        value.SetValue(setting, "wide"); // not an integer: refused
+        Assert.Equal("7", value.GetValue(setting));
+        Assert.Equal(7, section.GetInteger("Width"));
+        Rhino.PersistentSettings.RhinoAppSettings.DeleteChild("EditOptionsProbe");
+      }
+    }
+    [Fact]
+    public void RebuildDialogSetsThePointCountOfTheCommandsOptions()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var curve = NurbsCurve.CreateFromPoints(Enumerable.Range(0, 12).Select(i => new Point3d(i, System.Math.Sin(i), 0)), 3);
+        var options = new RebuildCurveOptions(s.Doc, new Curve[] { curve });
+        Assert.Equal(new[] { 12, 12 }, options.InputPointCountRange);
+        var args = new Rhino.Runtime.NamedParametersEventArgs();
+        args.Set("options", options.NonConstPointer());
+        var dialogType = typeof(Commands.Commands.PointCommand).Assembly.GetType("Commands.UI.RebuildCurveDialog");
+
+        System.EventHandler<Eto.Headless.ShowingEventArgs> answer = (sender, e) =>
+        {
+          if (!(e.Widget is Eto.Forms.Dialog dialog)) return;
+          var pointCount = ((Eto.Forms.Container)dialog.Content).Children.OfType<Rhino.UI.Controls.NumericUpDownWithUnitParsing>().First();
+          pointCount.Value = 6;
+          ((Eto.Forms.Button)dialog.DefaultButton).PerformClick();
+        };
+        Eto.Headless.HeadlessPlatform.Showing += answer;
+        try { dialogType.GetMethod("ShowDialog").Invoke(null, new object[] { null, args }); }
+        finally { Eto.Headless.HeadlessPlatform.Showing -= answer; }
+        Assert.True(args.TryGetInt("result", out var result));
+        Assert.Equal((int)Rhino.Commands.Result.Success, result);
+        Assert.Equal(6, options.PointCount);
+      }
+    }
   }
 }

@@ -10,10 +10,13 @@ Imports Grasshopper.Kernel.Types
 Public Class GrasshopperPluginTests
 
   ''' <summary>The host log of loading the plug-in, once per process like the host does it.</summary>
-  Private Shared ReadOnly PluginLog As New StringWriter()
-  Private Shared ReadOnly Registry As Host.CommandRegistry = LoadPlugin()
+  Friend Shared ReadOnly PluginLog As New StringWriter()
+  Friend Shared ReadOnly Registry As Host.CommandRegistry = LoadPlugin()
   Private Shared Function LoadPlugin() As Host.CommandRegistry
     Dim host As New Host.CommandRegistry()
+    ' The host loads each assembly of its folder built against its API, in name order:
+    ' Grasshopper.dll, with its own commands, then the plug-in.
+    host.LoadAssembly(GetType(Grasshopper.Instances).Assembly, PluginLog)
     host.LoadAssembly(GetType(GrasshopperPlugin.GrasshopperPlugin).Assembly, PluginLog)
     Return host
   End Function

@@ -6,7 +6,9 @@ Imports Grasshopper.Rhinoceros
 Imports Grasshopper.Rhinoceros.Display
 Imports Grasshopper.Rhinoceros.Model
 Imports Grasshopper.Rhinoceros.Model.Params
+Imports Grasshopper.Rhinoceros.Params
 Imports Grasshopper.Rhinoceros.Render
+Imports GH_IO.Serialization
 Imports Rhino
 Imports Rhino.DocObjects
 Imports Rhino.Geometry
@@ -118,6 +120,71 @@ Public Class RhinocerosTests
     Assert.Equal(ObjectColorSource.ColorFromLayer, written.Display.Color.Value.Source)
     ' The host object itself is untouched.
     Assert.Equal("Column", host.Objects.FindId(id).Attributes.Name)
+  End Sub
+
+  <Fact>
+  Public Sub PushingAnEditedModelObjectWritesItBackIntoTheHostObject()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim id As Guid = host.Objects.AddPoint(New Point3d(1, 2, 3), New ObjectAttributes() With {.Name = "Column"})
+    Dim objects As New Param_ModelObject()
+    objects.PersistentData.Append(New ModelObject(id))
+    Dim document As GH_Document = NewDocument()
+    document.AddObject(objects, False)
+    document.NewSolution(False)
+
+    Dim edit As ModelObject.Attributes = objects.VolatileData.AllData(True).Cast(Of ModelObject)().Single().ToAttributes()
+    edit.Name = "Column 2"
+    Dim pushed As Guid
+    ' Baking without attributes pushes: the host object is found by its id and modified.
+    Assert.True(DirectCast(CType(edit, ModelObject), IGH_BakeAwareData).BakeGeometry(host, Nothing, pushed))
+
+    Assert.Equal(id, pushed)
+    Assert.Equal(1, host.Objects.Count)
+    Assert.Equal("Column 2", host.Objects.FindId(id).Attributes.Name)
+  End Sub
+
+  <Fact>
+  Public Sub MatchTextFiltersByItsModeAndNegateAndKeepsThemInFiles()
+    Dim param As New Param_MatchText()
+    ' A new param matches wildcards.
+    Assert.True(param.MatchText("Wall A", "wall*", True, Globalization.CultureInfo.InvariantCulture))
+    Assert.False(param.MatchText("Roof", "wall*", True, Globalization.CultureInfo.InvariantCulture))
+
+    param.MatchingMode = GH_PatternMatching.MatchingMode.Regex
+    param.Negate = True
+    Dim chunk As New GH_LooseChunk("MatchText")
+    param.Write(chunk)
+    Dim read As New Param_MatchText()
+    read.Read(chunk)
+    Assert.Equal(GH_PatternMatching.MatchingMode.Regex, read.MatchingMode)
+    Assert.False(read.MatchText("Roof", "^R", False, Globalization.CultureInfo.InvariantCulture))
+    Assert.True(read.MatchText("Wall", "^R", False, Globalization.CultureInfo.InvariantCulture))
+    Assert.Contains(read.StateTags, Function(tag) tag.Name = "Regular Expression")
+
+    ' Equals is left out of the file, and reads back as Equals, not the new param's wildcards.
+    Dim equalsChunk As New GH_LooseChunk("MatchText")
+    Call New Param_MatchText() With {.MatchingMode = GH_PatternMatching.MatchingMode.Equals}.Write(equalsChunk)
+    Dim plain As New Param_MatchText()
+    plain.Read(equalsChunk)
+    Assert.Equal(GH_PatternMatching.MatchingMode.Equals, plain.MatchingMode)
+    Assert.False(plain.MatchText("Wall A", "Wall*", False, Globalization.CultureInfo.InvariantCulture))
+  End Sub
+
+  <Fact>
+  Public Sub PrintWidthParamTakesNumbersAsWidths()
+    Dim document As GH_Document = NewDocument()
+    Dim numbers As New Param_Number()
+    numbers.PersistentData.Append(New GH_Number(0.35))
+    numbers.PersistentData.Append(New GH_Number(-1))
+    document.AddObject(numbers, False)
+    Dim widths As New Grasshopper.Rhinoceros.Drafting.Params.Param_ModelLineWidth()
+    document.AddObject(widths, False)
+    widths.AddSource(numbers)
+    document.NewSolution(False)
+
+    Dim values = widths.VolatileData.AllData(True).Cast(Of Grasshopper.Rhinoceros.Drafting.ModelLineWidth)().ToList()
+    Assert.Equal(0.35, values(0).Value)
+    Assert.Equal(Grasshopper.Rhinoceros.Drafting.ModelLineWidth.NoPrint, values(1))
   End Sub
 
 End Class

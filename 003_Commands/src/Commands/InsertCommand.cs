@@ -319,9 +319,9 @@ namespace Commands.Commands
     {
       var retval = new IntsertCommandDefaults();
       var insert_type = Settings.GetInteger("InsertAs", (int)retval.InsertAs);
-      // Stored values outside the Block..File range are ignored and the constructor default is
+      // Stored values outside the Block..Objects range are ignored and the constructor default is
       // kept.
-      if (insert_type >= (int)InsertCommandArguments.InsertAsMode.Block && insert_type <= (int)InsertCommandArguments.InsertAsMode.File)
+      if (insert_type >= (int)InsertCommandArguments.InsertAsMode.Block && insert_type <= (int)InsertCommandArguments.InsertAsMode.Objects)
         retval.InsertAs = (InsertCommandArguments.InsertAsMode)insert_type;
       var update_type = Settings.GetInteger("UpdateType", (int)retval.UpdateType);
       switch (update_type)

@@ -15,6 +15,12 @@ Namespace Grasshopper.GUI
       InitializeComponent()
       m_shepard = New GH_FormShepard(Me)
       m_statusbar_timer = New Timer()
+      AddHandler Instances.DocumentServer.DocumentRemoved, AddressOf DocumentServerDocumentRemoved
+    End Sub
+
+    ''' <summary>A closed document leaves the canvas to the first document still open.</summary>
+    Private Sub DocumentServerDocumentRemoved(ByVal sender As GH_DocumentServer, ByVal doc As GH_Document)
+      If Canvas.Document Is doc Then Canvas.Document = If(sender.DocumentCount > 0, sender(0), Nothing)
     End Sub
 
     ''' <summary>Keeps the tool windows of the editor in place beside it.</summary>

@@ -588,7 +588,7 @@ Namespace Grasshopper.GUI
     End Sub
     Private Sub mnuStoreCurrentView_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuStoreCurrentView.Click
       If Not Canvas.IsDocument Then Return
-      Dim view As New Global.Grasshopper.GUI.Canvas.GH_NamedView("View " & (Canvas.Document.Properties.ViewList.Count + 1), Canvas.Viewport.MidPoint, Canvas.Viewport.Zoom)
+      Dim view As New Global.Grasshopper.GUI.Canvas.GH_NamedView("View " & (Canvas.Document.Properties.ViewList.Count + 1), Canvas.Viewport.MidPoint, Canvas.Viewport.Zoom, Global.Grasshopper.GUI.Canvas.GH_NamedViewType.center)
       Dim dlg As New Global.Grasshopper.GUI.Canvas.GH_NamedViewEditor
       dlg.LoadNamedView(view)
       If dlg.ShowDialog(Me) = DialogResult.OK Then Canvas.Document.Properties.ViewList.Add(view)
@@ -618,7 +618,7 @@ Namespace Grasshopper.GUI
       Dim screen As RectangleF = Canvas.Viewport.ScreenPort
       screen.Inflate(-10, -10)
       Dim zoom As Single = Math.Min(1.0F, Math.Min(screen.Width / region.Width, screen.Height / region.Height))
-      Dim view As New Global.Grasshopper.GUI.Canvas.GH_NamedView(String.Empty, New PointF(region.X + 0.5F * region.Width, region.Y + 0.5F * region.Height), zoom)
+      Dim view As New Global.Grasshopper.GUI.Canvas.GH_NamedView(String.Empty, New PointF(region.X + 0.5F * region.Width, region.Y + 0.5F * region.Height), zoom, Global.Grasshopper.GUI.Canvas.GH_NamedViewType.center)
       view.SetToViewport(Canvas, 300)
     End Sub
     Private Sub mnuZoomExtents_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuZoomExtents.Click
@@ -636,7 +636,7 @@ Namespace Grasshopper.GUI
       Dim region As RectangleF = Canvas.Document.BoundingBox(False)
       Dim visible As RectangleF = Canvas.Viewport.VisibleRegion
       Dim pt As New PointF(If(x < 0, region.Left + 0.45F * visible.Width, region.Right - 0.45F * visible.Width), If(y < 0, region.Top + 0.45F * visible.Height, region.Bottom - 0.45F * visible.Height))
-      Dim view As New Global.Grasshopper.GUI.Canvas.GH_NamedView(String.Empty, pt, Canvas.Viewport.Zoom)
+      Dim view As New Global.Grasshopper.GUI.Canvas.GH_NamedView(String.Empty, pt, Canvas.Viewport.Zoom, Global.Grasshopper.GUI.Canvas.GH_NamedViewType.center)
       view.SetToViewport(Canvas, 300)
     End Sub
     Private Sub mnuFocusUpperLeft_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFocusUpperLeft.Click

@@ -239,6 +239,9 @@ Namespace Grasshopper.GUI
           Return False
         End If
 
+        ' The pattern below is written for Windows paths: a rooted path of a system with '/' as
+        ' separator is checked in that form.
+        If (IO.Path.DirectorySeparatorChar = "/"c) Then pathString = pathString.TrimStart("/"c).Replace("/"c, "\"c)
         Return Regex.IsMatch(pathString, "^(([a-zA-Z]:|\\)\\)?(((\.)|(\.\.)|([^\\/:\*\?""\|<>\. ](([^\\/:\*\?""\|<>\. ])|([^\\/:\*\?""\|<>]*[^\\/:\*\?""\|<>\. ]))?))\\)*[^\\/:\*\?""\|<>\. ](([^\\/:\*\?""\|<>\. ])|([^\\/:\*\?""\|<>]*[^\\/:\*\?""\|<>\. ]))?$")
       Catch ex As Exception
         Return False

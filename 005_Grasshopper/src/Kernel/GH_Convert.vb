@@ -685,6 +685,20 @@ Namespace Grasshopper.Kernel
     ''' <summary>
     ''' Wraps geometry in its goo type. Returns Nothing for anything that is not geometry.
     ''' </summary>
+    ''' <summary>
+    ''' Goo referencing the object of the active host document with this id, holding a copy of its
+    ''' geometry; Nothing when there is no such object.
+    ''' </summary>
+    Public Shared Function ToGeometricGoo(ByVal id As Guid) As IGH_GeometricGoo
+      Dim doc As Rhino.RhinoDoc = Instances.ActiveRhinoDoc
+      If doc Is Nothing Then Return Nothing
+      Dim obj As Rhino.DocObjects.RhinoObject = doc.Objects.FindId(id)
+      If obj Is Nothing OrElse obj.Geometry Is Nothing Then Return Nothing
+      Dim goo As IGH_GeometricGoo = ToGeometricGoo(obj.Geometry.Duplicate())
+      If goo Is Nothing Then Return Nothing
+      goo.ReferenceID = id
+      Return goo
+    End Function
     Public Shared Function ToGeometricGoo(ByVal data As Object) As IGH_GeometricGoo
       If data Is Nothing Then Return Nothing
       If TypeOf data Is IGH_GeometricGoo Then Return DirectCast(data, IGH_GeometricGoo)
@@ -736,6 +750,7 @@ Namespace Grasshopper.Kernel
       If data Is Nothing Then Return False
       If TypeOf data Is IGH_Goo Then data = DirectCast(data, IGH_Goo).ScriptVariable()
       If TypeOf data Is Rhino.DocObjects.RhinoObject Then data = DirectCast(data, Rhino.DocObjects.RhinoObject).Geometry
+      If TypeOf data Is Point3d Then data = New Rhino.Geometry.Point(DirectCast(data, Point3d))
       If TypeOf data Is GeometryBase Then
         geometry = DirectCast(data, GeometryBase)
         Return True

@@ -61,5 +61,23 @@ Namespace Grasshopper.Kernel
       If path.Length >= 3 AndAlso Char.IsLetter(path(0)) AndAlso path(1) = ":"c AndAlso (path(2) = "\"c OrElse path(2) = "/"c) Then Return True
       Return IO.Path.DirectorySeparatorChar = "/"c AndAlso path.StartsWith("/")
     End Function
+
+    ''' <summary>
+    ''' Gets whether a path (or a file uri) names its root; when it does, the path is given back in
+    ''' its full form, with environment variables expanded.
+    ''' </summary>
+    Public Shared Function TryGetFullyQualifiedPath(ByRef path As String) As Boolean
+      If String.IsNullOrWhiteSpace(path) Then Return False
+      Dim candidate As String = Environment.ExpandEnvironmentVariables(path.Trim())
+      Dim uri As Uri = Nothing
+      If Uri.TryCreate(candidate, UriKind.Absolute, uri) AndAlso uri.IsFile Then candidate = uri.LocalPath
+      If Not IsFullyQualifiedPath(candidate) Then Return False
+      Try
+        path = IO.Path.GetFullPath(candidate)
+      Catch ex As Exception
+        Return False
+      End Try
+      Return True
+    End Function
   End Class
 End Namespace

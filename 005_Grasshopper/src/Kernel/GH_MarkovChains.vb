@@ -175,10 +175,11 @@ append_exit:
       p1 = FindPattern(_history(0))
       If (Not (p1 Is Nothing)) Then MergePattern(events, p1, 1)
 
-      p2 = FindPattern(_history(0), _history(1))
+      ' ExtendHistory stores patterns oldest id first, so the history is looked up in that order.
+      p2 = FindPattern(_history(1), _history(0))
       If (Not (p2 Is Nothing)) Then MergePattern(events, p2, 10)
 
-      p3 = FindPattern(_history(0), _history(1), _history(2))
+      p3 = FindPattern(_history(2), _history(1), _history(0))
       If (Not (p3 Is Nothing)) Then MergePattern(events, p3, 100)
 
       If events.Count = 0 Then Return Nothing

@@ -236,4 +236,79 @@ Namespace Grasshopper.Kernel
 
   End Class
 
+  ''' <summary>
+  ''' Tag for the "equals" mode: the whole text must equal the pattern.
+  ''' </summary>
+  Friend Class GH_StateTag_Equals
+    Inherits GH_StateTag
+
+    Public Overrides ReadOnly Property Name As String
+      Get
+        Return "Equals"
+      End Get
+    End Property
+
+    Public Overrides ReadOnly Property Description As String
+      Get
+        Return "Data will be queried for an exact match with provided text."
+      End Get
+    End Property
+
+    Public Overrides ReadOnly Property Icon As Bitmap
+      Get
+        Return Res_ContextMenu.Modifier_Equals_16x16
+      End Get
+    End Property
+  End Class
+
+  ''' <summary>
+  ''' Tag for the "wildcards" mode: the text must match a pattern with * and ? characters.
+  ''' </summary>
+  Friend Class GH_StateTag_Wildcards
+    Inherits GH_StateTag
+
+    Public Overrides ReadOnly Property Name As String
+      Get
+        Return "Wildcards"
+      End Get
+    End Property
+
+    Public Overrides ReadOnly Property Description As String
+      Get
+        Return "Data will be queried for a match with provided wildcard pattern."
+      End Get
+    End Property
+
+    Public Overrides ReadOnly Property Icon As Bitmap
+      Get
+        Return Res_ContextMenu.Modifier_Wildcards_16x16
+      End Get
+    End Property
+  End Class
+
+  ''' <summary>
+  ''' Tag for the "regular expression" mode.
+  ''' </summary>
+  Friend Class GH_StateTag_Regex
+    Inherits GH_StateTag
+
+    Public Overrides ReadOnly Property Name As String
+      Get
+        Return "Regular Expression"
+      End Get
+    End Property
+
+    Public Overrides ReadOnly Property Description As String
+      Get
+        Return "Data will be queried for a match with provided regular expression."
+      End Get
+    End Property
+
+    Public Overrides ReadOnly Property Icon As Bitmap
+      Get
+        Return Res_ContextMenu.Modifier_Regex_16x16
+      End Get
+    End Property
+  End Class
+
 End Namespace

@@ -446,6 +446,32 @@ ShowEditorNow:
     End If
     Return False
   End Function
+
+  ''' <summary>
+  ''' Prints the memory and handle figures of the host process on the command line.
+  ''' </summary>
+  Public Function RunGrasshopperProcessPropertiesCommand() As Boolean
+    RhinoApp.WriteLine("Process: " & GH_Process.Name)
+    RhinoApp.WriteLine(String.Format("  Private bytes: {0:N0}", GH_Process.PrivateBytes))
+    RhinoApp.WriteLine(String.Format("  Peak private bytes: {0:N0}", GH_Process.PeakPrivateBytes))
+    RhinoApp.WriteLine(String.Format("  Working set: {0:N0}", GH_Process.WorkingSet))
+    RhinoApp.WriteLine(String.Format("  Handles: {0}", GH_Process.HandleCount))
+    Return True
+  End Function
+  ''' <summary>
+  ''' Shows the patterns the Markov chain has learned of which objects follow each other.
+  ''' </summary>
+  Public Function RunMarkovChainDescriptionCommand() As Boolean
+    Dim dialog As New GH_SimpleTextDialog
+    GH_WindowsFormUtil.CenterFormOnCursor(dialog, True)
+    dialog.txtContent.ReadOnly = True
+    dialog.txtContent.BackColor = System.Drawing.SystemColors.Window
+    dialog.txtContent.Text = Instances.MarkovChain.Description()
+    dialog.txtContent.DeselectAll()
+
+    dialog.ShowDialog(Win32.MainRhinoWindow)
+    Return True
+  End Function
 #End Region
 
 #Region "Private stuff"
@@ -604,8 +630,7 @@ ShowEditorNow:
         If (String.IsNullOrEmpty(m_subcategory)) Then m_subcategory = "unspecified"
 
         ' Get local paths for this topic
-        m_html_path = String.Format("{0}\{1}.{2}.{3}.htm", root_folder, m_category, m_subcategory, m_uuid)
-        m_html_path = StripInvalidPathChars(m_html_path)
+        m_html_path = Path.Combine(root_folder, StripInvalidPathChars(String.Format("{0}.{1}.{2}.htm", m_category, m_subcategory, m_uuid)))
 
         ' Make sure to remove whatever is in the target directory.
         ' Sometimes controls with the same name are actually different in their inputs,
@@ -620,8 +645,7 @@ ShowEditorNow:
         ' If there is an icon, save it too.
         If (obj.Icon_24x24 IsNot Nothing) Then
           ' Get local paths for this topic.
-          m_icon_path = String.Format("{0}\{1}.{2}.{3}.png", root_folder, m_category, m_subcategory, m_uuid)
-          m_icon_path = StripInvalidPathChars(m_icon_path)
+          m_icon_path = Path.Combine(root_folder, StripInvalidPathChars(String.Format("{0}.{1}.{2}.png", m_category, m_subcategory, m_uuid)))
 
           ' Get rid of this file if preexisting
           If (File.Exists(m_icon_path)) Then
@@ -696,7 +720,7 @@ ShowEditorNow:
     Protected m_icon_path As String
     Public Sub New(ByVal img As Image, ByVal root_folder As String, ByVal name As String)
       Try
-        m_icon_path = String.Format("{0}\gh_help_{1}.png", root_folder, name)
+        m_icon_path = Path.Combine(root_folder, String.Format("gh_help_{0}.png", name))
         If (File.Exists(m_icon_path)) Then File.Delete(m_icon_path)
         img.Save(m_icon_path)
         m_icon_path = String.Format("gh_help_{0}.png", name)
@@ -798,7 +822,7 @@ ShowEditorNow:
                              "<BR><BR><HR>" & Environment.NewLine &
                              toc_detailed.ToString())
 
-        m_path = String.Format("{0}\Grasshopper({1}) Help Summary.htm", root_folder, Versioning.VersionString)
+        m_path = Path.Combine(root_folder, String.Format("Grasshopper({0}) Help Summary.htm", Versioning.VersionString))
         If (File.Exists(m_path)) Then File.Delete(m_path)
         File.WriteAllText(m_path, html.HtmlFormat())
 

@@ -5,6 +5,7 @@ Imports Rhino.DocObjects
 
 Namespace Grasshopper.Rhinoceros
 	Friend Module ModelComponentExtension
+		<System.Runtime.CompilerServices.Extension>
 		Public Function Document(component As ModelComponent) As RhinoDoc
 			' Components not controlled by a document give Nothing, except TextureMapping, which
 			' is still looked up by its serial number.

@@ -65,6 +65,7 @@ Namespace Grasshopper.Rhinoceros
       Return literal.ToString()
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Friend Sub SetUserStrings(document As Rhino.RhinoDoc, items As IEnumerable(Of KeyValuePair(Of String, String)))
       Dim table As StringTable = document.Strings
       Dim count As Integer = table.Count

@@ -179,6 +179,9 @@ Public MustInherit Class Component_DotNET_GenericScript
         ' an item input gives a single object, and missing data gives Nothing. For example, x as
         ' an item and y as a list of 3 values gives {x value, List of 3}.
         For i As Integer = 0 To Params.Input.Count - 1
+            ' The input's type hint (or the default hint) turns each item into the value the script reads.
+            Dim hint As Parameters.IGH_TypeHint = DirectCast(Params.Input(i), Param_ScriptVariable).TypeHint
+            If hint Is Nothing Then hint = New Parameters.Hints.GH_DefaultHint
             If Params.Input(i).Access = GH_ParamAccess.list Then
                 Dim list As New List(Of Types.GH_ScriptVariable)
                 DA.GetDataList(Of Types.GH_ScriptVariable)(i, list)
@@ -190,6 +193,7 @@ Public MustInherit Class Component_DotNET_GenericScript
                         If x Is Nothing Then
                             v.Add(Nothing)
                         Else
+                            x.ConvertData(hint)
                             v.Add(x.DuplicateValue)
                         End If
                     Next
@@ -201,6 +205,7 @@ Public MustInherit Class Component_DotNET_GenericScript
                 If variable Is Nothing Then
                     values.Add(Nothing)
                 Else
+                    variable.ConvertData(hint)
                     values.Add(variable.DuplicateValue)
                 End If
             End If

@@ -30,6 +30,22 @@ namespace Rhino
     public double MetersPerUnit => m_meters;
     public string Name => m_name ?? m_system.ToString();
     public UnitSystem ToUnitSystem(out double metersPerUnit) { metersPerUnit = m_meters; return m_system; }
+    /// <summary>The unit of the set nearest in size to this one (null when the set is empty or this unit has no size).</summary>
+    public UnitSystem? ToUnitSystem(out double metersPerUnit, System.Collections.Generic.IEnumerable<UnitSystem> unitSystems)
+    {
+      metersPerUnit = m_meters;
+      UnitSystem? nearest = null; double best = double.MaxValue;
+      if (!(m_meters > 0) || unitSystems == null) return null;
+      foreach (var system in unitSystems)
+      {
+        var meters = RhinoMath.MetersPerUnit(system);
+        if (!(meters > 0)) continue;
+        var distance = Math.Abs(Math.Log(meters / m_meters));
+        if (distance < best) { best = distance; nearest = system; }
+      }
+      if (nearest.HasValue) metersPerUnit = RhinoMath.MetersPerUnit(nearest.Value);
+      return nearest;
+    }
     public bool IsSet => m_system != UnitSystem.Unset && m_system != UnitSystem.None;
 
     /// <summary>The factor that converts lengths in one unit to the other (1 when either has no size).</summary>

@@ -112,7 +112,7 @@ namespace Rhino
     /// <summary>Evaluates a text field formula such as %&lt;UserText("key")&gt;% for an object.</summary>
     public static string ParseTextField(string formula, DocObjects.RhinoObject obj, DocObjects.RhinoObject topParentObject)
     {
-      return TextFields.Evaluate(formula, obj, topParentObject);
+      return TextFieldEvaluator.Evaluate(formula, obj, topParentObject);
     }
 
     /// <summary>Queues the items typed after a command name for its prompts.</summary>

@@ -73,6 +73,8 @@ namespace Rhino
     public DocObjects.Tables.ManifestTable Manifest => m_manifest ?? (m_manifest = new DocObjects.Tables.ManifestTable(this));
     DocObjects.Tables.GroupTable m_groups;
     public DocObjects.Tables.GroupTable Groups => m_groups ?? (m_groups = new DocObjects.Tables.GroupTable(this));
+    /// <summary>Deletes the unused items of the tables the filter names and counts them per table.</summary>
+    public PurgeStatistics Purge(PurgeFilter filter) { return PurgeStatistics.Run(this, filter); }
     DocObjects.Tables.StringTable m_strings;
     public DocObjects.Tables.StringTable Strings => m_strings ?? (m_strings = new DocObjects.Tables.StringTable(this));
     public string Path { get; set; }
@@ -107,6 +109,10 @@ namespace Rhino
     /// <summary>Writes the model as a model file: through the export plug-in that offers the extension (this stand-in has no writer of its own for the format).</summary>
     public bool Write3dmFile(string path, FileIO.FileWriteOptions options) { return WriteFile(path, options ?? new FileIO.FileWriteOptions()); }
     public UnitSystem ModelUnitSystem { get; set; } = UnitSystem.Millimeters;
+    /// <summary>The web address of the model and its description, written with the model.</summary>
+    public void SetModelUrl(string url, string description) { ModelUrl = url; ModelUrlDescription = description; }
+    public string ModelUrl { get; private set; }
+    public string ModelUrlDescription { get; private set; }
     /// <summary>Decimal places shown for model distances.</summary>
     public int ModelDistanceDisplayPrecision { get; set; } = 3;
     string[] m_custom_unit_names = new string[2];
@@ -289,6 +295,8 @@ namespace Rhino
     public static event System.EventHandler<DocObjects.Tables.InstanceDefinitionTableEventArgs> InstanceDefinitionTableEvent;
     internal void RaiseInstanceDefinitionTableEvent(DocObjects.Tables.InstanceDefinitionTableEventArgs e) { InstanceDefinitionTableEvent?.Invoke(this, e); }
     public static event System.EventHandler<DocObjects.Tables.HatchPatternTableEventArgs> HatchPatternTableEvent;
+    public static event System.EventHandler<DocObjects.Tables.GroupTableEventArgs> GroupTableEvent;
+    internal void RaiseGroupTableEvent(DocObjects.Tables.GroupTableEventArgs e) { GroupTableEvent?.Invoke(this, e); }
     internal void RaiseHatchPatternTableEvent(DocObjects.Tables.HatchPatternTableEventArgs e) { HatchPatternTableEvent?.Invoke(this, e); }
     public static event System.EventHandler<DocObjects.Tables.SectionStyleTableEventArgs> SectionStyleTableEvent;
     internal void RaiseSectionStyleTableEvent(DocObjects.Tables.SectionStyleTableEventArgs e) { SectionStyleTableEvent?.Invoke(this, e); }

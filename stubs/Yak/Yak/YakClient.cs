@@ -36,6 +36,23 @@ namespace Yak
       return found.ToArray();
     }
 
+    /// <summary>The packages installed in PackageFolder (name\version folders holding a manifest.yml), each with its newest version.</summary>
+    public Package[] List()
+    {
+      var list = new List<Package>();
+      if (string.IsNullOrEmpty(PackageFolder) || !Directory.Exists(PackageFolder)) return list.ToArray();
+      foreach (var packageFolder in Directory.GetDirectories(PackageFolder))
+      {
+        Helpers.VersionNumber newest = null;
+        foreach (var versionFolder in Directory.GetDirectories(packageFolder))
+          if (File.Exists(Path.Combine(versionFolder, "manifest.yml")) && Helpers.VersionNumber.TryParse(Path.GetFileName(versionFolder), out var number) && (newest == null || number.CompareTo(newest) > 0))
+            newest = number;
+        if (newest != null)
+          list.Add(new Package { Name = Path.GetFileName(packageFolder), Version = Directory.GetDirectories(packageFolder).Select(Path.GetFileName).First(v => Helpers.VersionNumber.TryParse(v, out var n) && n.CompareTo(newest) == 0) });
+      }
+      return list.ToArray();
+    }
+
     /// <summary>Unpacks a package file into PackageFolder\name\version and raises PackageInstalled.</summary>
     public void Install(string file)
     {

@@ -7,7 +7,6 @@ using Rhino.UI.Forms;
 using CommandDialog = Rhino.UI.Forms.CommandDialog;
 using Control = Eto.Forms.Control;
 using Label = Eto.Forms.Label;
-using LinkLabel = Eto.Forms.LinkLabel;
 using Result = Rhino.Commands.Result;
 
 namespace Commands.Commands.TestCommands

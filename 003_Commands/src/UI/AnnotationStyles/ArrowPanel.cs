@@ -131,7 +131,7 @@ namespace Commands.UI.AnnotationStyles
       foreach(var lbl in labels)
       {
         // Double-clicking a label sets its width back to 90.
-        lbl.MouseDoubleClick += (s, e) => ((s as Eto.Forms.Label).Width = 90);
+        lbl.MouseDoubleClick += (s, e) => (s as Eto.Forms.Label).Width = 90;
       }
 
       Content = new TableLayout

@@ -53,19 +53,19 @@ namespace Commands.UI.AnnotationStyles
       m_gap_up_down.MaximumDecimalPlaces = 6;
       m_gap_up_down.BindDataContext((c => c.Value), (StyleViewModel m) => m.TextGap);
 
-      m_draw_forward_check = NewCheckBox(UI.Localization.LocalizeString("Text reads forward when viewed from behind", 397));
+      m_draw_forward_check = NewCheckBox(Localization.LocalizeString("Text reads forward when viewed from behind", 397));
       m_draw_forward_check.CheckedBinding.BindDataContext<StyleViewModel>(m => m.DrawForward);
 
       // generate table rows
 
-     Label font_label = NewEditControlLabel(UI.Localization.LocalizeString("Font:", this, 1055));
+     Label font_label = NewEditControlLabel(Localization.LocalizeString("Font:", this, 1055));
       TableLayout fontTblLayout = WrapControlsInTableLayout(
                               font_label, m_font_drop_down, CreateFormatButtons());
 
-      fontTblLayout.Rows.Add(new TableRow(NewEditControlLabel(UI.Localization.LocalizeString("Height:", this, 1056)), 
+      fontTblLayout.Rows.Add(new TableRow(NewEditControlLabel(Localization.LocalizeString("Height:", this, 1056)), 
                                           m_height_up_down, null));
 
-      fontTblLayout.Rows.Add(new TableRow(NewEditControlLabel(UI.Localization.LocalizeString("Text gap:", 1051)),
+      fontTblLayout.Rows.Add(new TableRow(NewEditControlLabel(Localization.LocalizeString("Text gap:", 1051)),
                                           m_gap_up_down, null));
 
       // The font table is wrapped again so it takes one row of the outer layout like the other
@@ -121,23 +121,23 @@ namespace Commands.UI.AnnotationStyles
       // color mask.
       m_mask_color_button.BindDataContext(c => c.Visible, (StyleViewModel m) => m.MaskTypeIsMaskColor, DualBindingMode.TwoWay);
 
-      var mask_margins_label = NewEditControlLabel(UI.Localization.LocalizeString("Mask margins:", 1058));
+      var mask_margins_label = NewEditControlLabel(Localization.LocalizeString("Mask margins:", 1058));
       m_mask_offset = NewNumericStepper(3, .1);
       m_mask_offset.MaximumDecimalPlaces = 6;
       // Mask margins cannot go negative, while the text gap stepper has no minimum set here.
       m_mask_offset.MinValue = 0;
       m_mask_offset.ValueBinding.BindDataContext<StyleViewModel>(m => m.MaskOffset);
 
-      var mask_frame_around_text_label = new Label { Text = UI.Localization.LocalizeString("Frame around text:", 2001) };
+      var mask_frame_around_text_label = new Label { Text = Localization.LocalizeString("Frame around text:", 2001) };
       EnumDropDown<DimensionStyle.MaskFrame> mask_frame_dropdown = new EnumDropDown<DimensionStyle.MaskFrame>()
       {
-        GetText = e => UI.Annotations.Names.MaskFrames.SingleOrDefault(kvp => kvp.Key == e).Value ?? ""
+        GetText = e => Rhino.UI.Annotations.Names.MaskFrames.SingleOrDefault(kvp => kvp.Key == e).Value ?? ""
       };
       mask_frame_dropdown.BindDataContext(c => c.SelectedValue, (StyleViewModel m) => m.SelectedMaskFrame);
 
       // The mask label is padded with spaces to the length of the margins label so both first
       // columns start out about equally wide.
-      Label mask_label = NewEditControlLabel(UI.Localization.LocalizeString("Mask:", 1074) + new string(' ', mask_margins_label.Text.Length));
+      Label mask_label = NewEditControlLabel(Localization.LocalizeString("Mask:", 1074) + new string(' ', mask_margins_label.Text.Length));
       TableLayout tbl_layout = WrapControlsInTableLayout(mask_label, m_mask_type_dropdown, m_mask_color_button, null);
       tbl_layout.Rows.Add(new TableRow(mask_margins_label, m_mask_offset, "", null));
       tbl_layout.Rows.Add(new TableRow(mask_frame_around_text_label, mask_frame_dropdown, "", null));

@@ -1,4 +1,3 @@
-using Commands.UI.Training;
 using Eto.Drawing;
 using Eto.Forms;
 using Eto.Serialization.Xaml;
@@ -14,9 +13,9 @@ namespace Commands.UI.AnnotationStyles
   /// Side panel holding the styles grid above the button column; the grid row takes all spare
   /// height.
   /// </summary>
-  class NavigaionPanel : Panel
+  class NavigationPanel : Panel
   {
-    public NavigaionPanel()
+    public NavigationPanel()
     {
       this.MinimumSize = new Size(300, 100);
       StylesGrid = new StylesGridView();

@@ -2,9 +2,9 @@ using Eto.Drawing;
 using Eto.Forms;
 using Rhino;
 using Rhino.Resources;
+using Rhino.Runtime;
 using Rhino.UI;
 using Rhino.UI.Controls;
-using Rhino.UI.Controls.Collections;
 using static Rhino.UI.Localization;
 
 namespace Commands.UI.AnnotationStyles

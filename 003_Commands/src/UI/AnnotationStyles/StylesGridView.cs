@@ -4,7 +4,6 @@ using Rhino;
 using Rhino.DocObjects.Tables;
 using Rhino.Runtime;
 using Rhino.UI;
-using Rhino.UI.Controls.Collections;
 using System;
 using System.ComponentModel;
 using System.Linq;

@@ -17,13 +17,13 @@ namespace Commands.UI.AnnotationStyles
 
     public TextPanel() : base(true/*text editing styles*/)
     {
-      m_horizontal_to_view = new CheckBox { Text = UI.Localization.LocalizeString("Horizontal to view", 398) };
+      m_horizontal_to_view = new CheckBox { Text = Localization.LocalizeString("Horizontal to view", 398) };
       m_horizontal_to_view.BindDataContext(c => c.Checked, (StyleViewModel m) => m.TextHorizontalToView);
 
-      var kerning_check = new CheckBox { Text = UI.Localization.LocalizeString("Kerning", 2992) };
+      var kerning_check = new CheckBox { Text = Localization.LocalizeString("Kerning", 2992) };
       kerning_check.BindDataContext(c => c.Checked, (StyleViewModel m) => m.Kerning);
 
-      var line_space_label = new Label { Text = UI.Localization.LocalizeString("Line space scale:", 2993), VerticalAlignment = VerticalAlignment.Center };
+      var line_space_label = new Label { Text = Localization.LocalizeString("Line space scale:", 2993), VerticalAlignment = VerticalAlignment.Center };
       // A zero line space scale is allowed; values show with two decimals, so 1.25 stays as
       // entered.
       var line_space_up_down = new NumericUpDownWithUnitParsing(true) { DecimalPlaces = 2, Increment = .1, MinValue = 0 };
@@ -51,7 +51,7 @@ namespace Commands.UI.AnnotationStyles
       text_align_v_button.Style = "nofocusnoborder";
       text_align_v_button.BindDataContext(c => c.SelectedIndex, (StyleViewModel m) => m.TextVerticalAlignmentIndex);
 
-      var fit_text_label = new Label { Text = UI.Localization.LocalizeString("Fit text:", 1895), VerticalAlignment = VerticalAlignment.Center };
+      var fit_text_label = new Label { Text = Localization.LocalizeString("Fit text:", 1895), VerticalAlignment = VerticalAlignment.Center };
       var fit_text_dropdown = new EnumDropDown<DimensionStyle.TextFit>()
       {
         GetText = v => StyleViewModel.FixTextDescriptions.SingleOrDefault(kvp => kvp.Key == v).Value ?? ""
@@ -59,7 +59,7 @@ namespace Commands.UI.AnnotationStyles
       fit_text_dropdown.SelectedValueBinding.BindDataContext<StyleViewModel>(m => m.FitText);
 
       TableRow first_row = new TableRow();
-      first_row.Cells.Add(NewEditControlLabel(UI.Localization.LocalizeString("Text alignment:", 1260)));
+      first_row.Cells.Add(NewEditControlLabel(Localization.LocalizeString("Text alignment:", 1260)));
       first_row.Cells.Add(new TableLayout
       {
         Rows = { new TableRow

@@ -117,7 +117,7 @@ namespace Commands.UI.AnnotationStyles
       // The final null row absorbs extra height so the rows stay packed at the top.
       Content = new TableLayout
       {
-        Spacing = Commands.UI.AnnotationStyles.StandardLayout.Spacing,
+        Spacing = StandardLayout.Spacing,
         Padding = new Padding(0),
         Rows =
         {

@@ -7,7 +7,6 @@ using Rhino.DocObjects.Tables;
 using Rhino.Runtime;
 using Rhino.UI;
 using Rhino.UI.Controls;
-using Rhino.UI.Controls.Collections;
 
 namespace Commands.UI.AnnotationStyles
 {

@@ -94,9 +94,12 @@ Namespace Grasshopper.GUI.Canvas
 
             ' The compass is added before the align widget, so it renders underneath and is
             ' offered mouse-downs first.
+            m_Widgets.Add(New GH_CompassWidget())
 
             Dim w_align As New GH_AlignWidget()
             m_Widgets.Add(w_align)
+            m_Widgets.Add(New GH_MarkovWidget())
+            m_Widgets.Add(New GH_MessageWidget())
 
             ClaimAllWidgets()
         End Sub
@@ -249,6 +252,13 @@ Namespace Grasshopper.GUI.Canvas
                     Return GH_DoubleBufferResult.InvalidClientArea
             End Select
         End Function
+
+        ''' <summary>
+        ''' Paint only shows the buffer, so a refresh draws the buffer anew first.
+        ''' </summary>
+        Public Overrides Sub Refresh()
+            Regen()
+        End Sub
 
         Public Sub Regen()
             'This is the Dirty Flag
@@ -404,6 +414,7 @@ Namespace Grasshopper.GUI.Canvas
 
             ' Widgets render in list order, so later widgets paint over earlier ones.
             For Each widget As IGH_Widget In m_Widgets
+                If (Not widget.Visible) Then Continue For
                 widget.Render(Me)
             Next
             RaiseEvent CanvasPostPaintWidgets(Me)
@@ -433,7 +444,7 @@ Namespace Grasshopper.GUI.Canvas
         Public Function Regen_Finalize() As Boolean
             ' Refresh invalidates the control and repaints it synchronously, which runs
             ' EH_Canvas_Paint and renders the buffer.
-            Refresh()
+            MyBase.Refresh()
             Return True
         End Function
 
@@ -1031,6 +1042,7 @@ check_mesh_data:
                 obj.Attributes.ExpireLayout()
 
                 Document.AddObject(obj, bUpdate)
+                Instances.MarkovChain.ExtendHistory(obj.ComponentGuid)
                 Return True
             Catch ex As Exception
             End Try

@@ -176,6 +176,9 @@ Namespace Grasshopper.GUI
         New GH_SettingPage("Interface", "Content Filter", {"Prudery", "Filter", "Content"}, Function() New GH_PruderySettingsFrontEnd),
         New GH_SettingPage("Interface", "Authors", {"Author", "Name", "Company", "Contact"}, Function() New GH_AuthorSettings_FrontEnd),
         New GH_SettingPage("Widgets", "Align", {"Align", "Widget", "Distribute"}, Function() New GH_AlignWidgetFrontEnd),
+        New GH_SettingPage("Widgets", "Compass", {"Compass", "Widget", "Navigation"}, Function() New GH_CompassWidgetFrontEnd),
+        New GH_SettingPage("Widgets", "Markov", {"Markov", "Widget", "Suggestions"}, Function() New GH_MarkovWidgetSettingFrontEnd),
+        New GH_SettingPage("Widgets", "Messages", {"Messages", "Widget", "Errors", "Warnings"}, Function() New GH_MessageWidgetFrontEnd),
         New GH_SettingPage("Files", "Template", {"Template", "New", "File"}, Function() New GH_TemplateFileSettings),
         New GH_SettingPage("Files", "Library Loading", {"GHA", "Library", "Loading", "Assembly"}, Function() New GH_GHALoadingSettingsFrontEnd),
         New GH_SettingPage("Viewport", "Preview", {"Preview", "Mesh", "Viewport"}, Function() New GH_PreviewSettingsFrontEnd)}

@@ -7,10 +7,95 @@ Imports System.Math
 Imports System.Drawing.Drawing2D
 
 Namespace Grasshopper.GUI.Widgets
-  Public Class EH_CompassWidget
-    Inherits EH_CanvasWidget_FixedObject
+  Public Class GH_CompassWidget
+    Inherits GH_CanvasWidget_FixedObject
 
 #Region "Properties"
+    Public Shared Event WidgetVisibleChanged()
+    Public Shared Event WidgetDrawModeChanged()
+    ''' <summary>
+    ''' Shared by the compass of every canvas, read from the settings once.
+    ''' </summary>
+    Private Shared m_showWidget As Boolean = Instances.Settings.GetValue("Widget.Compass.Show", True)
+    Private Shared m_drawObjects As Boolean = Instances.Settings.GetValue("Widget.Compass.Objects", True)
+    Private Shared m_drawSelected As Boolean = Instances.Settings.GetValue("Widget.Compass.Selected", False)
+    Private m_ratio As New SizeF(CSng(Instances.Settings.GetValue("Widget.Compass.RatioX", 1.0)), CSng(Instances.Settings.GetValue("Widget.Compass.RatioY", 1.0)))
+
+    Public Shared Property SharedVisible As Boolean
+      Get
+        Return m_showWidget
+      End Get
+      Set(value As Boolean)
+        If m_showWidget = value Then Return
+        m_showWidget = value
+        Instances.Settings.SetValue("Widget.Compass.Show", value)
+        RaiseEvent WidgetVisibleChanged()
+      End Set
+    End Property
+    ''' <summary>
+    ''' Whether the compass draws a tick towards every object.
+    ''' </summary>
+    Public Shared Property DrawObjects As Boolean
+      Get
+        Return m_drawObjects
+      End Get
+      Set(value As Boolean)
+        If m_drawObjects = value Then Return
+        m_drawObjects = value
+        Instances.Settings.SetValue("Widget.Compass.Objects", value)
+        RaiseEvent WidgetDrawModeChanged()
+      End Set
+    End Property
+    ''' <summary>
+    ''' Whether the ticks are limited to the selected objects.
+    ''' </summary>
+    Public Shared Property DrawSelectionOnly As Boolean
+      Get
+        Return m_drawSelected
+      End Get
+      Set(value As Boolean)
+        If m_drawSelected = value Then Return
+        m_drawSelected = value
+        Instances.Settings.SetValue("Widget.Compass.Selected", value)
+        RaiseEvent WidgetDrawModeChanged()
+      End Set
+    End Property
+    Public Overrides Property Visible As Boolean
+      Get
+        Return SharedVisible
+      End Get
+      Set(value As Boolean)
+        SharedVisible = value
+      End Set
+    End Property
+    ''' <summary>
+    ''' Where the compass sits, as a fraction of the viewport width and height.
+    ''' </summary>
+    Public Overrides Property Ratio As SizeF
+      Get
+        Return m_ratio
+      End Get
+      Set(value As SizeF)
+        m_ratio = value
+        Instances.Settings.SetValue("Widget.Compass.RatioX", CDbl(value.Width))
+        Instances.Settings.SetValue("Widget.Compass.RatioY", CDbl(value.Height))
+      End Set
+    End Property
+    Public Overrides ReadOnly Property Size As Size
+      Get
+        Return New Size(2 * Radius, 2 * Radius)
+      End Get
+    End Property
+    Public Overrides ReadOnly Property Padding As Integer
+      Get
+        Return 12
+      End Get
+    End Property
+    Public Overrides ReadOnly Property Icon_24x24 As Bitmap
+      Get
+        Return My.Resources.Res_ObjectIcons.Widget_Compass_24x24
+      End Get
+    End Property
 
     Public Overrides ReadOnly Property Name() As String
       Get
@@ -36,7 +121,7 @@ Namespace Grasshopper.GUI.Widgets
 #End Region
 
 #Region "Mouse Events"
-    Public Overrides Function Contains(ByVal Pt As PointF) As Boolean
+    Public Overrides Function Contains(ByVal pt_control As Point, ByVal Pt As PointF) As Boolean
 
       Dim Dist2 As Double
       Dim BasePoint As PointF = Me.CanvasLocation(Owner.Viewport)
@@ -45,55 +130,63 @@ Namespace Grasshopper.GUI.Widgets
       Return (Dist2 < (Radius * Owner.Viewport.ZoomInverse) ^ 2)
     End Function
 
-    Public Overloads Overrides Function RespondToKeyDown(ByVal sender As EH_Canvas, ByVal e As System.Windows.Forms.KeyEventArgs) As EH_ObjectResponse
+    ''' <summary>
+    ''' Moves the compass to a canvas point, kept as a fraction of the viewport.
+    ''' </summary>
+    Private Sub SetNewRatio(ByVal vp As GH_Viewport, ByVal pt As PointF)
+      Dim c As PointF = vp.ProjectPoint(pt)
+      Ratio = New SizeF(Math.Max(0.0F, Math.Min(1.0F, c.X / Math.Max(1, vp.Width))), Math.Max(0.0F, Math.Min(1.0F, c.Y / Math.Max(1, vp.Height))))
+    End Sub
+
+    Public Overrides Function RespondToKeyDown(ByVal sender As GH_Canvas, ByVal e As System.Windows.Forms.KeyEventArgs) As GH_ObjectResponse
       Select Case e.KeyCode
         Case Windows.Forms.Keys.Escape
-          Return EH_ObjectResponse.Release
+          Return GH_ObjectResponse.Release
       End Select
-      Return EH_ObjectResponse.Ignore
+      Return GH_ObjectResponse.Ignore
     End Function
-    Public Overloads Overrides Function RespondToMouseDown(ByVal sender As EH_Canvas, ByVal e As EH_CanvasMouseEvent) As EH_ObjectResponse
+    Public Overrides Function RespondToMouseDown(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
 
       ' Clicks outside the circle are ignored so the canvas still receives them.
-      If Not Contains(e.CanvasLocation) Then Return EH_ObjectResponse.Ignore
+      If Not Contains(e.ControlLocation, e.CanvasLocation) Then Return GH_ObjectResponse.Ignore
 
       Select Case e.Button
         Case Windows.Forms.MouseButtons.Left
           ' Capturing here means later moves with the left button held go to RespondToMouseMove.
-          Plugin.EH_InstanceServer.CursorServer.AttachCursor(sender, "EH_HandClosed")
-          Return EH_ObjectResponse.Capture
+          Instances.CursorServer.AttachCursor(sender, "GH_HandClosed")
+          Return GH_ObjectResponse.Capture
 
         Case Windows.Forms.MouseButtons.Right
           Return MyBase.RespondToMouseDown(sender, e)
 
       End Select
     End Function
-    Public Overloads Overrides Function RespondToMouseMove(ByVal sender As EH_Canvas, ByVal e As EH_CanvasMouseEvent) As EH_ObjectResponse
+    Public Overrides Function RespondToMouseMove(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
 
       Select Case e.Button
           'Dragging
         Case Windows.Forms.MouseButtons.Left
           SetNewRatio(sender.Viewport, e.CanvasLocation)
-          sender.Regen()
-          Return EH_ObjectResponse.Ignore
+          sender.Refresh()
+          Return GH_ObjectResponse.Ignore
 
           'Hovering?
         Case Windows.Forms.MouseButtons.None
-          Plugin.EH_InstanceServer.CursorServer.AttachCursor(sender, "EH_HandOpen")
-          Return EH_ObjectResponse.HandledButNoCaptureRequired
+          Instances.CursorServer.AttachCursor(sender, "GH_HandOpen")
+          Return GH_ObjectResponse.Handled
 
       End Select
 
-      Return EH_ObjectResponse.Ignore
+      Return GH_ObjectResponse.Ignore
     End Function
-    Public Overloads Overrides Function RespondToMouseUp(ByVal sender As EH_Canvas, ByVal e As EH_CanvasMouseEvent) As EH_ObjectResponse
+    Public Overrides Function RespondToMouseUp(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
       ' Any button release ends the capture.
-      Return EH_ObjectResponse.Release
+      Return GH_ObjectResponse.Release
     End Function
 #End Region
 
 #Region "Rendering"
-    Protected Overrides Sub Render_Internal(ByVal Canvas As EH_Canvas, ByVal pControlAnchor As Point, ByVal pCanvasAnchor As PointF, ByVal fControlFrame As Rectangle, ByVal fCanvasFrame As RectangleF)
+    Protected Overrides Sub Render_Internal(ByVal Canvas As GH_Canvas, ByVal pControlAnchor As Point, ByVal pCanvasAnchor As PointF, ByVal fControlFrame As Rectangle, ByVal fCanvasFrame As RectangleF)
 
       'Define center
       Dim zeroPoint As Point = Canvas.Viewport.Target
@@ -139,11 +232,11 @@ Namespace Grasshopper.GUI.Widgets
       Dim unselectedPath As New Drawing2D.GraphicsPath
       Dim selectedPath As New Drawing2D.GraphicsPath
 
-      If Not Plugin.EH_InstanceServer.ActiveDefinition Is Nothing Then
-        For Each obj As IEH_DefinitionObject In Plugin.EH_InstanceServer.ActiveDefinition.Objects
+      If DrawObjects AndAlso Canvas.Document IsNot Nothing Then
+        For Each obj As IGH_DocumentObject In Canvas.Document.Objects
           ' Only active objects get ticks.
-          If TypeOf obj Is IEH_ActiveObject Then
-            Dim rfc As RectangleF = obj.Attributes.ContentBox
+          If TypeOf obj Is IGH_ActiveObject AndAlso (obj.Attributes.Selected OrElse Not DrawSelectionOnly) Then
+            Dim rfc As RectangleF = obj.Attributes.Bounds
             Dim fc As New PointF(rfc.Left + 0.5F * rfc.Width, rfc.Top + 0.5F * rfc.Height)
             Dim ca As PointF = pCanvasAnchor
             Dim cf As PointF = fc
@@ -172,7 +265,7 @@ Namespace Grasshopper.GUI.Widgets
       Dim whitePen As New Pen(wh, 1)
       Dim corrPen As New Pen(bl, 2)
       ' Ticks for selected objects use the palette's error_dark colour instead of black.
-      Dim selcPen As New Pen(Canvas.Painter.Palette.error_dark, 2)
+      Dim selcPen As New Pen(Color.FromArgb(150, 0, 0), 2)
       corrPen.EndCap = Drawing2D.LineCap.ArrowAnchor
       selcPen.EndCap = Drawing2D.LineCap.ArrowAnchor
 

@@ -150,7 +150,7 @@ Public Class GH_GeometryCacheAttributes
     End Sub
     Protected Overrides Sub Layout()
 
-        Dim textSize As Size = GH_FontServer.MeasureString(MyBase.Owner.NickName, GH_FontServer.Standard)
+        Dim textSize As Size = GH_Convert.ToSize(GH_FontServer.MeasureString(MyBase.Owner.NickName, GH_FontServer.Standard))
         ' Text width plus 10 px padding plus a 26 px button column, never narrower than 100. A 80
         ' px name gives 80+10+26 = 116.
         Dim width As Integer = System.Math.Max(textSize.Width + 10 + 26, 100)

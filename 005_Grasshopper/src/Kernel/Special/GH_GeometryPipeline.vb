@@ -336,7 +336,7 @@ Namespace Grasshopper.Kernel.Special
 
       ' Check to see if the object's name matches the filter.
       Dim objectNameFilter = settings.NameFilter
-      If objectNameFilter <> "*" AndAlso Not Utility.LikeOperator(obj.Name, objectNameFilter) Then
+      If objectNameFilter <> "*" AndAlso Not Grasshopper.Utility.LikeOperator(obj.Name, objectNameFilter) Then
         Return False
       End If
 

@@ -76,6 +76,11 @@ Namespace Grasshopper.Rhinoceros.Params
       MyBase.New(New GH_InstanceDescription("Unit System", "Unit System", "Contains a collection of model unit systems", "Params", "Primitive"))
     End Sub
 
+    ''' <summary>
+    ''' The unit systems offered in the pick list; Nothing offers the defaults for the document's units.
+    ''' </summary>
+    Public Property Values As IEnumerable(Of ModelUnitSystem)
+
     Protected Overrides Function PreferredCast(data As Object) As ModelUnitSystem
       Return ModelUnitSystem.Cast(data)
     End Function

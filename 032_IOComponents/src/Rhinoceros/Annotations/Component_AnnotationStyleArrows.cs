@@ -2,7 +2,7 @@ using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
 using Grasshopper.Rhinoceros.Annotations;
 using Grasshopper.Rhinoceros.Annotations.Params;
-using Grasshopper.Rhinoceros.ModelData;
+using static Grasshopper.Rhinoceros.ModelData;
 using System;
 using System.Drawing;
 using ArrowFit = Rhino.DocObjects.DimensionStyle.ArrowFit;

@@ -8,7 +8,7 @@ using Grasshopper.Kernel.Parameters;
 using Grasshopper.Kernel.Types;
 using Grasshopper.Rhinoceros.Model;
 using Grasshopper.Rhinoceros.Model.Params;
-using Grasshopper.Rhinoceros.ModelContent;
+using static Grasshopper.Rhinoceros.ModelContent;
 using Grasshopper.Rhinoceros.Render;
 using Rhino;
 using Rhino.DocObjects;

@@ -23,7 +23,7 @@ namespace IOComponents.Rhinoceros.FileIO
         public override string Format { get => _Format; }
         public override string[] Extensions => _Extensions;
 
-        public ModelExporter_XXX(string format, ArchivableDictionary options, params string[] extensions)
+        public ModelExporter_XXX(string format, ArchivableDictionary options = default, params string[] extensions)
         {
             _Format = format;
             _Extensions = extensions;

@@ -58,7 +58,7 @@ namespace IOComponents.Rhinoceros.FileIO
                 {
                     // A failed bake only adds a warning; the export continues with the objects
                     // that did bake.
-                    if (!item.BakeGeometry(document, default, out _))
+                    if (!((IGH_BakeAwareData)item).BakeGeometry(document, default, out _))
                         activeObject.AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, $"Failed to push '{item}'.");
                 }
 

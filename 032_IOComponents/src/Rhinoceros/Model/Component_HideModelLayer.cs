@@ -3,7 +3,7 @@ using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
 using Grasshopper.Rhinoceros.Model;
 using Grasshopper.Rhinoceros.Model.Params;
-using Grasshopper.Rhinoceros.ModelData;
+using static Grasshopper.Rhinoceros.ModelData;
 
 namespace IOComponents.Rhinoceros.Model
 {

@@ -3,7 +3,7 @@ using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
 using Rhino.DocObjects;
 using IOComponents.Properties;
-using static Grasshopper.Rhinoceros.Drafting.Params;
+using Grasshopper.Rhinoceros.Drafting.Params;
 using static Grasshopper.Rhinoceros.Drafting.ObjectSectionStyle;
 
 namespace IOComponents.Rhinoceros.Objects

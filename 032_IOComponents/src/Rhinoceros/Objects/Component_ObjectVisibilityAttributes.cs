@@ -2,7 +2,7 @@ using System;
 using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
 using Rhino.DocObjects;
-using static Grasshopper.Rhinoceros.Display.Params;
+using Grasshopper.Rhinoceros.Display.Params;
 using Grasshopper.Rhinoceros.Display;
 
 namespace IOComponents.Rhinoceros.Objects

@@ -9,12 +9,11 @@ using Grasshopper.Kernel.Attributes;
 using Grasshopper.Rhinoceros;
 using Grasshopper.Rhinoceros.Model;
 using Grasshopper.Rhinoceros.Params;
-using Grasshopper.Rhinoceros.Special;
 using Rhino;
 using Rhino.DocObjects;
 using Rhino.Display;
 
-using Grasshopper.My;
+using My;
 using Rhino.Render;
 
 namespace IOComponents.Rhinoceros.Query

@@ -6,6 +6,7 @@ namespace IOComponents.Rhinoceros.Query
   using Grasshopper.Rhinoceros;
   using Grasshopper.Rhinoceros.Model;
   using Grasshopper.Rhinoceros.Model.Params;
+  using Grasshopper.Rhinoceros.Params;
   using GH_IO.Serialization;
   using Rhino;
   using Rhino.DocObjects;

@@ -9,11 +9,12 @@ using Grasshopper.Rhinoceros;
 using Grasshopper.Rhinoceros.Display.Params;
 using Grasshopper.Rhinoceros.Params;
 using Rhino.DocObjects;
-using Model = Grasshopper.Rhinoceros.Model;
 using Types = Grasshopper.Kernel.Types;
 
 namespace IOComponents.Rhinoceros.Query
 {
+  // Inside this namespace the alias wins over the library's own IOComponents.Rhinoceros.Model.
+  using Model = Grasshopper.Rhinoceros.Model;
   /// <summary>
   /// Lists the objects in model space. All behaviour comes from QueryObjects, with no inputs of its
   /// own.

@@ -4,7 +4,7 @@ using Grasshopper.Kernel.Types;
 using Grasshopper.Rhinoceros.Params;
 using Grasshopper.Rhinoceros.Render;
 using Grasshopper.Rhinoceros.Render.Params;
-using Grasshopper.Rhinoceros.ModelData;
+using static Grasshopper.Rhinoceros.ModelData;
 using Rhino;
 using Rhino.Display;
 using Rhino.DocObjects;

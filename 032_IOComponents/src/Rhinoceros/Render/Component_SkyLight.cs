@@ -1,5 +1,5 @@
 using Grasshopper.Kernel;
-using Grasshopper.Rhinoceros.ModelData;
+using static Grasshopper.Rhinoceros.ModelData;
 using Grasshopper.Rhinoceros.Params;
 using Grasshopper.Rhinoceros.Render;
 using IOComponents.Properties;

@@ -11,7 +11,7 @@ using Grasshopper.Kernel.Parameters;
 using Grasshopper.Rhinoceros.Render.Params;
 
 using Grasshopper.Rhinoceros;
-using Grasshopper.Rhinoceros.ModelData;
+using static Grasshopper.Rhinoceros.ModelData;
 using Grasshopper.Rhinoceros.Render;
 
 using Rhino.DocObjects;

@@ -4,7 +4,7 @@ namespace IOComponents.Rhinoceros.Render
 
   using Grasshopper.Kernel;
   using Grasshopper.Kernel.Parameters;
-  using Grasshopper.Rhinoceros.ModelData;
+  using static Grasshopper.Rhinoceros.ModelData;
   using Grasshopper.Rhinoceros.Render;
   using Grasshopper.Rhinoceros.Render.Params;
 

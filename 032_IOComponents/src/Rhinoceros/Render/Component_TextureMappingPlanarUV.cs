@@ -6,7 +6,7 @@ namespace IOComponents.Rhinoceros.Render
   using Grasshopper.Kernel;
   using Grasshopper.Kernel.Parameters;
   using Grasshopper.Kernel.Types;
-  using Grasshopper.Rhinoceros.ModelData;
+  using static Grasshopper.Rhinoceros.ModelData;
   using Grasshopper.Rhinoceros.Render;
   using Grasshopper.Rhinoceros.Render.Params;
 

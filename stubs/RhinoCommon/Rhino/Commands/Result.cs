@@ -9,6 +9,7 @@ namespace Rhino.Commands
     Failure = 3,
     UnknownCommand = 4,
     CancelModelessDialog = 5,
+    CancelModalDialog = CancelModelessDialog,
     ExitRhino = 0x0fffffff
   }
 }

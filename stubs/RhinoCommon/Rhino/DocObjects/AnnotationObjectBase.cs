@@ -5,5 +5,7 @@ namespace Rhino.DocObjects
   {
     internal AnnotationObjectBase() { }
     public Geometry.AnnotationBase AnnotationGeometry => Geometry as Geometry.AnnotationBase;
+    /// <summary>The document style the annotation follows.</summary>
+    public DimensionStyle AnnotationStyle => AnnotationGeometry == null ? null : Document?.DimStyles.FindId(AnnotationGeometry.DimensionStyleId);
   }
 }

@@ -61,6 +61,11 @@ namespace Rhino.DocObjects
         }
       return list.ToArray();
     }
+    /// <summary>The installed fonts by family: each family's regular, bold, italic and bold italic faces.</summary>
+    public static FontQuartet[] InstalledFontsAsQuartets()
+    {
+      return InstalledFonts().GroupBy(f => f.QuartetName).Select(g => new FontQuartet(g.Key, g.Any(f => !f.Bold && !f.Italic), g.Any(f => f.Bold && !f.Italic), g.Any(f => f.Italic && !f.Bold), g.Any(f => f.Bold && f.Italic))).OrderBy(q => q.QuartetName).ToArray();
+    }
     public static Font[] InstalledFonts(string familyName)
     {
       return InstalledFonts().Where(f => string.Equals(f.FamilyName, familyName, StringComparison.OrdinalIgnoreCase)).ToArray();

@@ -36,6 +36,11 @@ namespace Rhino.DocObjects
     public int ObjectCount => m_objects.Count;
     public RhinoObject Object(int index) { return index >= 0 && index < m_objects.Count ? m_objects[index] : null; }
     public RhinoObject[] GetObjects() { return m_objects.ToArray(); }
+    /// <summary>A preview image of the block: the stand-in draws nothing, so a blank image of the size.</summary>
+    public System.Drawing.Bitmap CreatePreviewBitmap(Display.DefinedViewportProjection definedViewportProjection, Display.DisplayMode displayMode, System.Drawing.Size bitmapSize)
+    {
+      return new System.Drawing.Bitmap(System.Math.Max(1, bitmapSize.Width), System.Math.Max(1, bitmapSize.Height));
+    }
     public int[] GetObjectIds() { return null; }
 
     /// <summary>The document objects that place this definition: wheretoLook 0 = top level, 1 = also nested, 2 = everywhere.</summary>

@@ -19,6 +19,8 @@ namespace Rhino.DocObjects
       }
     }
     public Guid ParentLayerId { get; set; }
+    /// <summary>The top layer of a reference model's layers: a reference layer whose parent is not one.</summary>
+    public bool IsReferenceParentLayer => IsReference && (ParentLayerId == Guid.Empty || Document?.Layers.FindId(ParentLayerId)?.IsReference != true);
     public Color Color { get; set; }
     public Color PlotColor { get; set; }
     public bool IsVisible { get; set; }

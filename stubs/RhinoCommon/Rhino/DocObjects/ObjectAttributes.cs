@@ -182,7 +182,11 @@ namespace Rhino.DocObjects
       a.m_user_strings = new Dictionary<string, string>(m_user_strings);
       a.m_groups = new List<int>(m_groups);
       if (m_active_in_viewports != null) a.m_active_in_viewports = new HashSet<Guid>(m_active_in_viewports);
+      if (m_decals != null) a.m_decals = m_decals.Duplicate();
       return a;
     }
+    Render.Decals m_decals;
+    /// <summary>The decals on the object; a duplicate of the attributes has copies of them.</summary>
+    public Render.Decals Decals => m_decals ?? (m_decals = new Render.Decals());
   }
 }

@@ -18,7 +18,9 @@ namespace Rhino.DocObjects
     public bool SelectedObjectsFilter { get; set; }
     public bool VisibleFilter { get; set; }
     public ObjectType ObjectTypeFilter { get; set; } = ObjectType.AnyObject;
-    public string NameFilter { get; set; }
+    string m_nameFilter;
+    /// <summary>The name pattern; "*" (any name) while unset.</summary>
+    public string NameFilter { get { return m_nameFilter ?? "*"; } set { m_nameFilter = value; } }
     public int LayerIndexFilter { get; set; } = -1;
     public Type ClassTypeFilter { get; set; }
     public ActiveSpace SpaceFilter { get; set; } = ActiveSpace.None;
@@ -37,7 +39,7 @@ namespace Rhino.DocObjects
       if (ObjectTypeFilter != ObjectType.AnyObject && (obj.ObjectType & ObjectTypeFilter) == 0) return false;
       if (SelectedObjectsFilter && obj.IsSelected(false) == 0) return false;
       if (VisibleFilter && !obj.Visible) return false;
-      if (NameFilter != null && !Like(obj.Name, NameFilter)) return false;
+      if (m_nameFilter != null && !Like(obj.Name, m_nameFilter)) return false;
       if (LayerIndexFilter >= 0 && obj.Attributes.LayerIndex != LayerIndexFilter) return false;
       if (ClassTypeFilter != null && !ClassTypeFilter.IsInstanceOfType(obj)) return false;
       if (SpaceFilter != ActiveSpace.None && obj.Attributes.Space != SpaceFilter) return false;

@@ -183,10 +183,22 @@ namespace Rhino.DocObjects
     /// <summary>Meshes are made from the geometry on each request and none are kept, so there is nothing to destroy.</summary>
     public void DestroyMeshes(MeshType meshType) { }
     public bool GripsOn { get; set; }
+    Custom.CustomObjectGrips m_custom_grips;
+    /// <summary>Puts plug-in grips on the object and turns grips on; grips already on another object are refused.</summary>
+    public bool EnableCustomGrips(Custom.CustomObjectGrips customGrips)
+    {
+      if (customGrips == null || (customGrips.OwnerObject != null && customGrips.OwnerObject != this)) return false;
+      customGrips.OwnerObject = this;
+      for (int i = 0; i < customGrips.GripCount; i++) customGrips.Grip(i).OwnerId = Id;
+      m_custom_grips = customGrips;
+      GripsOn = true;
+      return true;
+    }
     /// <summary>The object's grips while they are on (control points of curves, vertices of meshes, points of clouds), else null.</summary>
     public GripObject[] GetGrips()
     {
       if (!GripsOn) return null;
+      if (m_custom_grips != null) { var custom = new GripObject[m_custom_grips.GripCount]; for (int i = 0; i < custom.Length; i++) custom[i] = m_custom_grips.Grip(i); return custom; }
       Guid classId; Point3d[] points;
       switch (m_geometry)
       {
@@ -259,7 +271,19 @@ namespace Rhino.DocObjects
         m_attributes.MaterialSource = ObjectMaterialSource.MaterialFromObject;
       }
     }
-    public BoundingBox GetBoundingBox() { return m_geometry?.GetBoundingBox(true) ?? BoundingBox.Unset; }
+    public BoundingBox GetBoundingBox() { return GetBoundingBox((Display.RhinoViewport)null); }
+    /// <summary>The box the object takes (custom objects may answer another); the document's extents are made of these.</summary>
+    protected virtual BoundingBox GetBoundingBox(Display.RhinoViewport viewport) { return m_geometry?.GetBoundingBox(true) ?? BoundingBox.Unset; }
+    /// <summary>The geometry's box, transformed, grown into the given box or replacing it.</summary>
+    protected virtual bool GetTightBoundingBox(ref BoundingBox tightBox, bool growBox, Transform xform)
+    {
+      if (m_geometry == null) return false;
+      var bb = m_geometry.GetBoundingBox(xform);
+      if (growBox && tightBox.IsValid) tightBox.Union(bb); else tightBox = bb;
+      return true;
+    }
+    /// <summary>Draws the object: the stand-in draws nothing.</summary>
+    protected virtual void OnDraw(Display.DrawEventArgs e) { }
 
     public override string ToString() { return ShortDescription(false) + " " + Id; }
   }

@@ -64,6 +64,7 @@ namespace Rhino.Geometry
     public Font Font { get { return DimensionStyle.Font; } set { Override().Font = value; } }
     public bool MaskEnabled { get { return DimensionStyle.DrawTextMask; } set { Override().DrawTextMask = value; } }
     public System.Drawing.Color MaskColor { get { return DimensionStyle.MaskColor; } set { Override().MaskColor = value; } }
+    public DimensionStyle.MaskType MaskColorSource { get { return DimensionStyle.MaskColorSource; } set { Override().MaskColorSource = value; } }
     public double MaskOffset { get { return DimensionStyle.MaskOffset; } set { Override().MaskOffset = value; } }
     public DimensionStyle.MaskFrame MaskFrame { get { return DimensionStyle.MaskFrameType; } set { Override().MaskFrameType = value; } }
     public bool DrawForward { get { return DimensionStyle.DrawForward; } set { Override().DrawForward = value; } }

@@ -26,6 +26,16 @@ namespace Rhino.Geometry
       for (int i = 0; i < controlPointCount0; i++) for (int j = 0; j < controlPointCount1; j++) s.m_cv[i, j] = new Point4d(0, 0, 0, 1);
       return s;
     }
+    /// <summary>A surface on a grid of control points given with v varying fastest, with clamped uniform knots.</summary>
+    public static NurbsSurface CreateFromPoints(IEnumerable<Point3d> points, int uCount, int vCount, int uDegree, int vDegree)
+    {
+      var list = new List<Point3d>(points);
+      if (list.Count != uCount * vCount) return null;
+      var s = Create(3, false, uDegree + 1, vDegree + 1, uCount, vCount);
+      if (s == null) return null;
+      for (int i = 0; i < uCount; i++) for (int j = 0; j < vCount; j++) s.SetControlPoint(i, j, list[i * vCount + j], 1.0);
+      return s;
+    }
     static double[] UniformClamped(int order, int count)
     {
       var k = new double[order + count - 2];
@@ -122,6 +132,12 @@ namespace Rhino.Geometry
 
     /// <summary>The rational sphere: u is longitude (0 to 2 pi), v latitude (-pi/2 to pi/2).</summary>
     public override NurbsSurface ToNurbsSurface() { return (NurbsSurface)Duplicate(); }
+    /// <summary>A one-face brep; breps hold polygon faces, so the face runs through the surface's four corners.</summary>
+    public override Brep ToBrep()
+    {
+      Interval u = Domain(0), v = Domain(1);
+      return new Brep(new[] { new[] { Evaluate(u.T0, v.T0), Evaluate(u.T1, v.T0), Evaluate(u.T1, v.T1), Evaluate(u.T0, v.T1) } });
+    }
 
     public static NurbsSurface CreateFromSphere(Sphere sphere)
     {

@@ -10,6 +10,8 @@ namespace Rhino.PlugIns
     protected abstract FileTypeList AddFileTypes(FileIO.FileWriteOptions options);
     protected abstract WriteFileResult WriteFile(string filename, int index, RhinoDoc doc, FileIO.FileWriteOptions options);
 
+    /// <summary>The file types the plug-in offers.</summary>
+    internal FileTypeList FileTypes => AddFileTypes(new FileIO.FileWriteOptions());
     /// <summary>Called by the host's document: the first loaded export plug-in offering the extension writes the file.</summary>
     /// <summary>Whether a loaded export plug-in writes files with the extension.</summary>
     internal static bool OffersExtension(string extension)

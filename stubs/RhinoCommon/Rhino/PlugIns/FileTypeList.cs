@@ -19,6 +19,9 @@ namespace Rhino.PlugIns
       return m_types.Count - 1;
     }
 
+    /// <summary>The extension patterns of each type, joined by ';' ("*.obj").</summary>
+    internal string[] Patterns => m_types.ConvertAll(t => string.Join(";", System.Array.ConvertAll(t.Value, e => "*." + e))).ToArray();
+
     /// <summary>The index of the type with the extension (".pdf" or "pdf"), or -1.</summary>
     internal int IndexOf(string extension)
     {

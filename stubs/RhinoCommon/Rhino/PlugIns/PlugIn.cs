@@ -78,10 +78,18 @@ namespace Rhino.PlugIns
       foreach (var p in s_loaded) d[p.Id] = p.Name;
       return d;
     }
+    /// <summary>The installed plug-ins: the loaded ones and the export plug-ins shipped with the host (its own file writers).</summary>
+    public static Dictionary<Guid, string> GetInstalledPlugIns(bool showHidden)
+    {
+      var d = GetInstalledPlugIns();
+      foreach (var w in HostFileWriters.All) d[w.Id] = w.Name;
+      return d;
+    }
     public static int InstalledPlugInCount => s_loaded.Count;
     public static PlugInInfo GetPlugInInfo(Guid pluginId)
     {
       var p = Find(pluginId);
+      if (p == null && HostFileWriters.TryFind(pluginId, out var writer)) return new PlugInInfo(writer.Id, writer.Name, writer.Extensions);
       return p == null ? null : new PlugInInfo(p);
     }
     /// <summary>Plug-ins are loaded by the host at start; true when the one with the id is loaded.</summary>

@@ -11,6 +11,14 @@ namespace Rhino.PlugIns
       var asm = plugin.Assembly;
       Description = Attr<System.Reflection.AssemblyDescriptionAttribute>(asm)?.Description ?? string.Empty;
       Organization = Attr<System.Reflection.AssemblyCompanyAttribute>(asm)?.Company ?? string.Empty;
+      if (plugin is FileExportPlugIn export) { PlugInType = PlugInType.FileExport; FileTypeExtensions = export.FileTypes.Patterns; }
+    }
+    /// <summary>An export plug-in shipped with the host, writing the files of the extension patterns ("*.obj").</summary>
+    internal PlugInInfo(Guid id, string name, string[] extensions)
+    {
+      Id = id; Name = name; Version = RhinoApp.Version.ToString(); FileName = typeof(PlugInInfo).Assembly.Location; IsLoaded = true;
+      Description = Organization = string.Empty; ShipsWithRhino = true;
+      PlugInType = PlugInType.FileExport; FileTypeExtensions = extensions;
     }
     static T Attr<T>(System.Reflection.Assembly asm) where T : Attribute { return (T)Attribute.GetCustomAttribute(asm, typeof(T)); }
     /// <summary>The description the plug-in assembly gives.</summary>
@@ -26,7 +34,10 @@ namespace Rhino.PlugIns
     public string Version { get; }
     public string FileName { get; }
     public bool IsLoaded { get; }
-    public bool ShipsWithRhino => false;
+    public bool ShipsWithRhino { get; }
+    public PlugInType PlugInType { get; } = PlugInType.Utility;
+    /// <summary>The extension patterns a file plug-in reads or writes ("*.obj"); none for other plug-ins.</summary>
+    public string[] FileTypeExtensions { get; } = new string[0];
     public bool IsDotNet => true;
     /// <summary>Whether the user has set the plug-in not to load; the stand-in host protects none, and none loads silently.</summary>
     public bool IsLoadProtected(out bool loadSilently) { loadSilently = false; return false; }

@@ -148,6 +148,16 @@ namespace Rhino.Render
     public static event EventHandler<RenderContentEventArgs> ContentDeleted;
     public static event EventHandler<RenderContentEventArgs> ContentReplaced;
     internal static void RaiseAdded(RenderContent c) { ContentAdded?.Invoke(c, new RenderContentEventArgs(c)); }
+    /// <summary>A new content of the kind the type id names, added to the document; the stand-in makes textures only
+    /// (the ids of <see cref="ContentUuids"/> named "...TextureType"), any other id gives null.</summary>
+    public static RenderContent Create(RhinoDoc doc, Guid typeId)
+    {
+      var kind = typeof(ContentUuids).GetProperties().FirstOrDefault(p => p.PropertyType == typeof(Guid) && p.Name.EndsWith("TextureType", StringComparison.Ordinal) && (Guid)p.GetValue(null) == typeId);
+      if (kind == null) return null;
+      var texture = new BasicRenderTexture { m_type_id = typeId, Name = kind.Name.Substring(0, kind.Name.Length - "TextureType".Length) };
+      doc?.RenderTextures.Add(texture);
+      return texture;
+    }
     internal static void RaiseDeleted(RenderContent c) { ContentDeleted?.Invoke(c, new RenderContentEventArgs(c)); }
     internal static void RaiseReplaced(RenderContent c) { ContentReplaced?.Invoke(c, new RenderContentEventArgs(c)); }
 

@@ -50,6 +50,23 @@ namespace Rhino.Render
 
     /// <summary>A basic (plastic) material whose fields come from the simple material.</summary>
     public static RenderMaterial CreateBasicMaterial(DocObjects.Material material) { return CreateBasicMaterial(material, null); }
+    /// <summary>Adds the material saved in the file (as SaveToFile writes it) to the document and gives it to the layers
+    /// (through a document material that shows it); false when the file is not read or a layer is not in the document.</summary>
+    public static bool ImportMaterialAndAssignToLayers(RhinoDoc doc, string file, System.Collections.Generic.IEnumerable<int> layerIndices)
+    {
+      if (doc == null || layerIndices == null) return false;
+      var material = LoadFromFile(file) as RenderMaterial;
+      if (material == null || !doc.RenderMaterials.Add(material)) return false;
+      int index = doc.Materials.Add(new DocObjects.Material { Name = material.Name, RenderMaterialInstanceId = material.Id });
+      bool ok = true;
+      foreach (int i in layerIndices)
+      {
+        var layer = doc.Layers.FindIndex(i);
+        if (layer == null || layer.IsDeleted) { ok = false; continue; }
+        layer.RenderMaterialIndex = index;
+      }
+      return ok;
+    }
     public static RenderMaterial CreateBasicMaterial(DocObjects.Material material, RhinoDoc doc)
     {
       var m = new BasicRenderMaterial();

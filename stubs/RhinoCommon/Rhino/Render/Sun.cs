@@ -11,6 +11,8 @@ namespace Rhino.Render
     DateTime m_local = new DateTime(2000, 6, 21, 12, 0, 0, DateTimeKind.Unspecified);
 
     public Sun() { }
+    /// <summary>Raised when the sun of a document changes.</summary>
+    public static event EventHandler<RenderPropertyChangedEvent> Changed;
 
     /// <summary>
     /// The place of this computer. No location service is reachable here: answers false with

@@ -45,6 +45,8 @@ namespace Rhino.Runtime
     public bool TryGetColor(string name, out System.Drawing.Color value) { return TryGet(name, out value); }
     public bool TryGetRhinoDoc(string name, out RhinoDoc value) { return TryGet(name, out value); }
     public bool TryGetWindowHandle(string name, out IntPtr value) { return TryGet(name, out value); }
+    /// <summary>A pointer set with Set(name, IntPtr).</summary>
+    public bool TryGetUnmangedPointer(string name, out IntPtr value) { return TryGet(name, out value); }
     public bool TryGetStrings(string name, out string[] value) { return TryGet(name, out value); }
     public bool TryGetGuids(string name, out Guid[] value) { return TryGet(name, out value); }
     public bool TryGetViewport(string name, out DocObjects.ViewportInfo value) { return TryGet(name, out value); }

@@ -51,7 +51,7 @@ namespace Rhino.Runtime
     {
       results = null;
       if (formula == null) return false;
-      results = formula.Replace("\r\n", "\n").Split('\n').Select(line => Rhino.TextFields.Evaluate(line, null, null)).ToList();
+      results = formula.Replace("\r\n", "\n").Split('\n').Select(line => Rhino.TextFieldEvaluator.Evaluate(line, null, null)).ToList();
       return true;
     }
   }

@@ -6,6 +6,7 @@ namespace Rhino.UI
     public static string COMMANDNAME(string english) { return english; }
     public static string STR(string english) { return english; }
     public static string STR(string english, string assemblyOrContext) { return english; }
+    public static string STR(string english, object assemblyOrObject) { return english; }
     public static LocalizeStringPair CON(string english) { return new LocalizeStringPair(english, english); }
     public static LocalizeStringPair COV(string english) { return new LocalizeStringPair(english, english); }
   }

@@ -4,6 +4,8 @@ namespace Rhino.UI
   public static class Localization
   {
     public static string LocalizeString(string english, int contextId) => english;
+    /// <summary>A string the host keeps for common captions.</summary>
+    public static string GetString(LocalizationStringEnum id) => id == LocalizationStringEnum.AutoControlCaption ? "Auto" : id.ToString();
     /// <summary>The number as the program shows numbers (in English: invariant digits, up to 15 significant).</summary>
     public static string FormatNumber(double value) => value.ToString("G15", System.Globalization.CultureInfo.InvariantCulture);
     public static string LocalizeString(string english, object assemblyOrObject, int contextId) => english;

@@ -21,6 +21,8 @@ namespace Rhino.UI
     public virtual void OnCancel() { }
     public virtual void OnDefaults() { }
     public virtual void OnHelp() { }
+    /// <summary>Called with the native window the host puts the page in (none in the stand-in host).</summary>
+    public virtual void OnCreateParent(System.IntPtr hwndParent) { }
     public virtual Commands.Result RunScript(RhinoDoc doc, Commands.RunMode mode) { return Commands.Result.Success; }
     public uint DocumentRuntimeSerialNumber { get; internal set; }
     /// <summary>Where a page sits in the Options dialog's list.</summary>

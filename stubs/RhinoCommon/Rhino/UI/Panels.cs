@@ -41,6 +41,8 @@ namespace Rhino.UI
     /// <summary>The Eto style name of the host's dock panels.</summary>
     public static string EtoPanelStyleName => "RhinoPanelStyle";
     public static bool IsPanelRegistered(Guid panelId) { return s_panels.ContainsKey(panelId); }
+    /// <summary>The registered panels' ids, in the order they were registered.</summary>
+    internal static Guid[] GetRegisteredPanelIds() { return s_panels.Keys.ToArray(); }
     public static string GetCaption(Guid panelId) { return s_panels.TryGetValue(panelId, out var r) ? r.Caption : null; }
     public static Guid[] GetOpenPanelIds() { return s_panels.Where(kv => kv.Value.Visible.Count > 0).Select(kv => kv.Key).ToArray(); }
 

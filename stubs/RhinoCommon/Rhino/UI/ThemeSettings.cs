@@ -57,6 +57,8 @@ namespace Rhino.UI
       public Color Highlight { get; } = C(unchecked((int)0xFF0078D7));
       public ButtonColors Button { get; } = new ButtonColors();
       public ListColors List { get; } = new ListColors();
+      /// <summary>Text entry boxes: the colours of a list.</summary>
+      public ListColors Entry { get; } = new ListColors();
       public Color Divider { get; } = C(unchecked((int)0xFFD9D9D9));
       public TabColors Tab { get; } = new TabColors();
       public TextColors Text { get; } = new TextColors();

@@ -6,5 +6,6 @@ namespace RMA.OpenNURBS
     bool IsValid();
     OnBoundingBox BoundingBox();
     OnGeometry DuplicateGeometry();
+    OnGeometry DuplicateOnObject();
   }
 }

@@ -6,6 +6,7 @@ namespace RMA.OpenNURBS
     OnInterval m_angle = new OnInterval(0, 2 * System.Math.PI);
     public OnArc() { }
     public OnArc(IOnCircle circle, double angleRadians) : base(circle.plane, circle.radius) { m_angle = new OnInterval(0, angleRadians); }
+    public OnArc(IOnArc other) : base(other.plane, other.radius) { m_angle = new OnInterval(other.Domain()); }
     public OnArc(IOnPlane plane, double radius, double angleRadians) : base(plane, radius) { m_angle = new OnInterval(0, angleRadians); }
     public IOnInterval Domain() { return m_angle; }
     public double AngleRadians() { return m_angle.Length(); }

@@ -7,6 +7,7 @@ namespace RMA.OpenNURBS
   {
     public OnBrep() : base(new Brep()) { }
     public OnBrep(Brep brep) : base(brep) { }
+    public OnBrep(IOnBrep other) : base(((OnGeometry)other).m_geometry.Duplicate()) { }
     internal Brep Brep => (Brep)m_geometry;
     public OnBrep Duplicate() { return (OnBrep)DuplicateGeometry(); }
     public int FaceCount() { return Brep.Faces.Count; }

@@ -8,6 +8,7 @@ namespace RMA.OpenNURBS
     OnPlane m_plane = new OnPlane();
     public OnCircle() { radius = 1; }
     public OnCircle(IOnPlane plane, double radius) { m_plane = new OnPlane(plane); this.radius = radius; }
+    public OnCircle(IOnCircle other) { m_plane = new OnPlane(other.plane); radius = other.radius; }
     public OnCircle(IOn3dPoint center, double radius) { m_plane = new OnPlane(center, On3dVector.ZAxis); this.radius = radius; }
     public IOnPlane plane { get { return m_plane; } set { m_plane = new OnPlane(value); } }
     public double radius { get; set; }

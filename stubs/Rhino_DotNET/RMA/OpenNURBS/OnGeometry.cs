@@ -19,5 +19,8 @@ namespace RMA.OpenNURBS
     public virtual bool Transform(IOnXform xform) { return m_geometry != null && m_geometry.Transform(xform.ToTransform()); }
     public OnGeometry DuplicateGeometry() { var g = (OnGeometry)MemberwiseClone(); g.m_geometry = m_geometry?.Duplicate(); return g; }
     public global::Rhino.Geometry.GeometryBase ToGeometryBase() { return m_geometry; }
+    public OnGeometry DuplicateOnObject() { return DuplicateGeometry(); }
+    /// <summary>The object as geometry, or null when it is none.</summary>
+    public static OnGeometry Cast(IOnGeometry geometry) { return geometry as OnGeometry; }
   }
 }

@@ -7,8 +7,8 @@ namespace RMA.Rhino
 
     public void Print(string message) { global::Rhino.RhinoApp.Write(message); }
     public int SdkServiceRelease() { return 0; }
-    /// <summary>The main window: the stand-in host has none, so it has no handle.</summary>
-    public MRhinoMainWindow MainWnd() { return MRhinoMainWindow.Instance; }
+    /// <summary>The main window: the stand-in host has none, so null (a window without a handle cannot own windows under Mono).</summary>
+    public MRhinoMainWindow MainWnd() { return null; }
     public MRhinoDoc ActiveDoc() { return new MRhinoDoc(global::Rhino.RhinoDoc.ActiveDoc); }
     /// <summary>Lets the windows handle their pending messages, then waits the given milliseconds.</summary>
     public void Wait(int milliseconds) { System.Windows.Forms.Application.DoEvents(); System.Threading.Thread.Sleep(milliseconds); }

@@ -17,6 +17,21 @@ namespace Rhino.DocObjects.Tables
     /// <summary>The host's built-in styles (not in the table): the default style.</summary>
     public DimensionStyle[] BuiltInStyles => new[] { new DimensionStyle { Name = "Default" } };
     public DimensionStyle Current => FindIndex(CurrentIndex);
+    public Guid CurrentId => Current?.Id ?? Guid.Empty;
+    public DimensionStyle Find(Guid id, bool ignoreDeleted)
+    {
+      var d = m_items.FirstOrDefault(c => c.Id == id);
+      return d == null || (ignoreDeleted && d.IsDeleted) ? null : d;
+    }
+    /// <summary>Deletes the styles that no annotation of the document uses (the current style stays); true when one was deleted.</summary>
+    public bool PurgeUnused()
+    {
+      var used = new System.Collections.Generic.HashSet<Guid>(Document.Objects.Where(o => o.Geometry is Geometry.AnnotationBase).Select(o => ((Geometry.AnnotationBase)o.Geometry).DimensionStyleId));
+      bool rc = false;
+      foreach (var d in m_items.Where(c => !c.IsDeleted && c.Index != CurrentIndex && !used.Contains(c.Id)).ToList())
+        rc |= Delete(d.Index, true);
+      return rc;
+    }
     public bool SetCurrent(int index, bool quiet)
     {
       var d = FindIndex(index);

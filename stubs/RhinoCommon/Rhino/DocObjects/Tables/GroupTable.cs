@@ -10,6 +10,10 @@ namespace Rhino.DocObjects.Tables
     internal GroupTable(RhinoDoc doc) : base(doc) { }
 
     public override ModelComponentType ComponentType => ModelComponentType.Group;
+    internal override void OnChanged(int kind, int index, Group oldState, Group newState)
+    {
+      Document?.RaiseGroupTableEvent(new GroupTableEventArgs(Document, (GroupTableEventType)kind, index, oldState, newState));
+    }
     public int Add() { return Add((string)null); }
     public int Add(string groupName)
     {

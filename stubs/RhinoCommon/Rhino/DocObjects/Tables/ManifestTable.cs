@@ -71,6 +71,8 @@ namespace Rhino.DocObjects.Tables
     public int Count => s_types.Sum(t => All(t).Count());
 
     public IEnumerator<ModelComponent> GetEnumerator() { return s_types.SelectMany(All).GetEnumerator(); }
+    /// <summary>The components of one kind.</summary>
+    public IEnumerator<ModelComponent> GetEnumerator(ModelComponentType type) { return All(type).ToList().GetEnumerator(); }
     IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
   }
 }

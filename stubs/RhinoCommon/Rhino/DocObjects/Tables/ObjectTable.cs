@@ -26,6 +26,18 @@ namespace Rhino.DocObjects.Tables
       }
     }
 
+    /// <summary>The bounding box of the visible objects on visible layers.</summary>
+    public BoundingBox BoundingBoxVisible
+    {
+      get
+      {
+        var bb = BoundingBox.Empty;
+        foreach (var o in this)
+          if (o.Visible && (o.Attributes.LayerIndex < 0 || o.Attributes.LayerIndex >= m_doc.Layers.Count || m_doc.Layers[o.Attributes.LayerIndex].IsVisible)) bb.Union(o.GetBoundingBox());
+        return bb;
+      }
+    }
+
     // ---- adding
     public Guid Add(GeometryBase geometry) { return Add(geometry, null); }
     public Guid Add(GeometryBase geometry, ObjectAttributes attributes)
@@ -34,6 +46,9 @@ namespace Rhino.DocObjects.Tables
       var obj = RhinoObject.Create(geometry);
       return AddRhinoObject(obj, attributes);
     }
+    /// <summary>Adds a plug-in defined object (one with geometry) to the document.</summary>
+    public void AddRhinoObject(Custom.CustomCurveObject curveObject) { if (curveObject?.Geometry != null) AddRhinoObject(curveObject, null); }
+    public void AddRhinoObject(Custom.CustomPointObject pointObject) { if (pointObject?.Geometry != null) AddRhinoObject(pointObject, null); }
     internal Guid AddRhinoObject(RhinoObject obj, ObjectAttributes attributes)
     {
       var attrs = attributes?.Duplicate() ?? new ObjectAttributes { LayerIndex = m_doc.Layers.CurrentLayerIndex };
@@ -188,6 +203,15 @@ namespace Rhino.DocObjects.Tables
       return this.Where(o => string.Equals(o.Attributes.GetUserString(key), value, cmp) || string.Equals(o.Geometry.GetUserString(key), value, cmp)).ToArray();
     }
     public IEnumerable<T> GetObjectsByType<T>() where T : RhinoObject { return this.OfType<T>().ToList(); }
+    /// <summary>Objects whose geometry and/or attributes hold the key with a value matching the pattern (* and ? wildcards).</summary>
+    public RhinoObject[] FindByUserString(string key, string value, bool caseSensitive, bool searchGeometry, bool searchAttributes, ObjectType filter)
+    {
+      var pattern = new System.Text.RegularExpressions.Regex("^" + System.Text.RegularExpressions.Regex.Escape(value ?? "").Replace("\\*", ".*").Replace("\\?", ".") + "$",
+        caseSensitive ? System.Text.RegularExpressions.RegexOptions.None : System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+      Func<string, bool> match = v => v != null && pattern.IsMatch(v);
+      return this.Where(o => (filter == ObjectType.AnyObject || (o.ObjectType & filter) != 0)
+        && ((searchAttributes && match(o.Attributes.GetUserString(key))) || (searchGeometry && o.Geometry != null && match(o.Geometry.GetUserString(key))))).ToArray();
+    }
     public IEnumerable<RhinoObject> GetSelectedObjects(bool includeLights, bool includeGrips)
     {
       return m_objects.Where(o => !o.IsDeleted && o.IsSelected(false) != 0).ToList();
@@ -267,6 +291,8 @@ namespace Rhino.DocObjects.Tables
     public bool Replace(ObjRef objref, Polyline polyline) { return Replace(objref, new PolylineCurve(polyline)); }
     public bool Replace(ObjRef objref, Circle circle) { return Replace(objref, new ArcCurve(circle)); }
     public bool Replace(ObjRef objref, Arc arc) { return Replace(objref, new ArcCurve(arc)); }
+    public bool Replace(Guid objectId, Circle circle) { return Replace(objectId, new ArcCurve(circle)); }
+    public bool Replace(Guid objectId, Arc arc) { return Replace(objectId, new ArcCurve(arc)); }
 
     public bool ModifyAttributes(Guid objectId, ObjectAttributes newAttributes, bool quiet)
     {

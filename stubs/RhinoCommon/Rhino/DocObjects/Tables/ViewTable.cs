@@ -20,6 +20,19 @@ namespace Rhino.DocObjects.Tables
       m_active = m_views[3];
     }
     public RhinoDoc Document => m_doc;
+    /// <summary>Restores the four standard views (Top, Front, Right, Perspective active); a headless document has no views.</summary>
+    public void DefaultViewLayout()
+    {
+      if (m_doc.IsHeadless) return;
+      foreach (var view in m_views.Where(v => !(v is Display.RhinoPageView)).ToList()) Remove(view);
+      foreach (var name in new[] { "Top", "Front", "Right", "Perspective" })
+      {
+        var view = new Display.RhinoView(m_doc, name);
+        m_views.Add(view);
+        Display.RhinoView.RaiseCreate(view);
+      }
+      m_active = m_views.Last();
+    }
     public int Count => m_views.Count;
     public bool RedrawEnabled { get; set; } = true;
     public Display.RhinoView ActiveView

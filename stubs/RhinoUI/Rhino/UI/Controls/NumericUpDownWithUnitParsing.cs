@@ -23,5 +23,7 @@ namespace Rhino.UI.Controls
     public event EventHandler SteppingDone;
     protected override void OnLostFocus(EventArgs e) { base.OnLostFocus(e); TextChangingDone?.Invoke(this, EventArgs.Empty); }
     public void UseViewModelUnits(ViewModel viewModel) { if (viewModel != null) UnitSystem = viewModel.UnitSystem; }
+    /// <summary>Raises the change events held back by the update mode: the stand-in's box holds none (its value is set at once).</summary>
+    public void FlushPendingChangeEvents() { }
   }
 }

@@ -13,6 +13,9 @@ namespace Rhino.UI.Controls
     ValueEdit = 8,
     FocusLost_ValueEdit = 12,
     Clicked = 16,
-    Custom = 32
+    Custom = 32,
+    OnFocusLoss = 64,
+    OnValueChanged = 128,
+    OnEnter = 256
   }
 }

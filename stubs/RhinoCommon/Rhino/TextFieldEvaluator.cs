@@ -6,7 +6,7 @@ using System.Text.RegularExpressions;
 
 namespace Rhino
 {
-  internal static class TextFields
+  internal static class TextFieldEvaluator
   {
     static readonly Regex Field = new Regex("%<\\s*([A-Za-z]+)\\s*\\(([^)]*)\\)\\s*>%");
 
