@@ -1,5 +1,5 @@
-using Rhino.Runtime.Code.Platform;
-using RhinoCodePlatform.Rhino3D.Projects;
+using Rhino.Runtime.Code.Projects;
+using RhinoCodePlatform.Projects;
 
 namespace RhinoCodePlatform.Rhino3D
 {

@@ -21,7 +21,8 @@ namespace RhinoCodePlatform.Rhino3D
     static Rhino3DPlatform s_platform;
 
     /// <summary>
-    /// The host platform, registered once, with the local drive as the scripts' storage.
+    /// The host platform, registered once, with the local drive as the scripts' storage and the
+    /// server of the host's script projects.
     /// </summary>
     public static Rhino3DPlatform RegisterPlatform()
     {
@@ -32,6 +33,7 @@ namespace RhinoCodePlatform.Rhino3D
           s_platform = new Rhino3DPlatform();
           RhinoCode.Platforms.Register(s_platform);
           RhinoCode.StorageSites.Register(new Rhino.Runtime.Code.Storage.Local.ConsoleFileStorageSite());
+          RhinoCode.ProjectServers.Register(ProjectServerLoader.StartProjectServer());
         }
         return s_platform;
       }

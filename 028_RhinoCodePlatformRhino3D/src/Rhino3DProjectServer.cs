@@ -12,27 +12,24 @@ using Eto.Drawing;
 
 using Rhino.Runtime;
 using Rhino.Runtime.Code;
-using Rhino.Runtime.Code.Texts;
 using Rhino.Runtime.Code.Display;
 using Rhino.Runtime.Code.Storage;
 using Rhino.Runtime.Code.Execution;
 using Rhino.Runtime.Code.Projects;
 using Rhino.Runtime.Code.Languages;
 using Rhino.Runtime.Code.Platform;
-using Rhino.Runtime.Code.Serialization.Projects;
 using Rhino.Runtime.Code.Serialization.Json;
 
-using RhinoCodeEditor.Extensions;
 using RhinoCodePlatform.Rhino3D.GH;
 using RhinoCodePlatform.Rhino3D.Languages;
-using RhinoCodePlatform.Rhino3D.Projects;
-using RhinoCodePlatform.Rhino3D.Projects.Plugin;
+using RhinoCodePlatform.Projects;
+using RhinoCodePlatform.Projects.Plugin;
 
 using EtoDrawing = Eto.Drawing;
 
 namespace RhinoCodePlatform.Rhino3D
 {
-  internal sealed class Rhino3DProjectServer : ProjectServer
+  internal sealed class Rhino3DProjectServer : BaseRhino3DProjectServer
   {
     /// <summary>
     /// Compiled code is cached per command id so later runs skip the find, reference and library
@@ -43,6 +40,11 @@ namespace RhinoCodePlatform.Rhino3D
     private static readonly EtoDrawing.Size s_assemblyIconSize = new EtoDrawing.Size(24, 24);
     private static readonly EtoDrawing.Size s_categoryIconSize = new EtoDrawing.Size(16, 16);
     private static readonly EtoDrawing.Size s_scriptIconSize = new EtoDrawing.Size(24, 24);
+
+    /// <summary>
+    /// The host platform the server runs its projects on.
+    /// </summary>
+    public override IPlatform Platform => Registrar.RegisterPlatform();
 
     #region Bitmaps
     public static System.Drawing.Bitmap GetGH1AssemblyIcon(Svg svg)
@@ -60,7 +62,8 @@ namespace RhinoCodePlatform.Rhino3D
       if (svg == null)
         return null;
 
-      return svg.ToEtoBitmap(size, Appearance.Undefined).ToSD();
+      // No SVG renderer is on this platform: the icon is a blank placeholder of the size.
+      return new System.Drawing.Bitmap(size.Width, size.Height);
     }
     #endregion
 
@@ -153,7 +156,7 @@ namespace RhinoCodePlatform.Rhino3D
         {
           // A command missing from the project is reported and never cached, so each later run
           // searches again.
-          Projects.Rhino3DCode commandCode = project.Find(commandId);
+          Rhino3DProjectCode commandCode = project.Find(commandId);
           if (commandCode != null)
           {
             code = commandCode.CreateCode();
@@ -163,7 +166,7 @@ namespace RhinoCodePlatform.Rhino3D
             code.Permissions.AllowStore = false;
 
             var commandType = command.GetType();
-            foreach (CompileReference assemblyReference in project.MakeAssemblyReferences(commandType))
+            foreach (CompileReference assemblyReference in project.GetAssemblyReferences(commandType))
             {
               // Only references that load are added, so a missing assembly is skipped instead of
               // failing compilation setup.
@@ -171,7 +174,7 @@ namespace RhinoCodePlatform.Rhino3D
                 code.References.Add(assemblyReference);
             }
 
-            foreach (var lib in project.MakeLibraryReferences(commandType))
+            foreach (var lib in project.GetLibraryReferences(commandType, null))
             {
               // The library is always added even when its companion reference fails to load.
               code.Libraries.Add(lib.Item1);
@@ -232,13 +235,13 @@ namespace RhinoCodePlatform.Rhino3D
         var script = PluginBuilder_Grasshopper1.Deserialize(scriptData);
 
         var compType = component.GetType();
-        foreach (CompileReference assemblyReference in project.MakeAssemblyReferences(compType))
+        foreach (CompileReference assemblyReference in project.GetAssemblyReferences(compType))
         {
           if (assemblyReference.TryLoad())
             script.References.Add(assemblyReference);
         }
 
-        foreach (var lib in project.MakeLibraryReferences(compType))
+        foreach (var lib in project.GetLibraryReferences(compType, null))
         {
           script.Libraries.Add(lib.Item1);
           if (lib.Item2.TryLoad())
@@ -294,7 +297,7 @@ namespace RhinoCodePlatform.Rhino3D
       {
         try
         {
-          var imageSet = RhinoCodeJson.Deserialize<ImageSet>(StorageCharData.StringFromBase64Chars(serializedBitmap, null), null);
+          var imageSet = JsonStream.Read<ImageSet>(StorageCharData.StringFromBase64Chars(serializedBitmap, null));
 
           if (imageSet != null &&
               imageSet.Light is Svg svg)

@@ -27,6 +27,13 @@ namespace RhinoCodePlatform.Projects
     public override IProjectServer Server => RhinoCode.ProjectServers.OfType<BaseRhino3DProjectServer>().FirstOrDefault();
 
     /// <summary>
+    /// The project as a built plug-in carries it, and back.
+    /// </summary>
+    public static string Serialize(Rhino3DProject project) => EncryptProject(project);
+
+    public static Rhino3DProject Deserialize(string data) => DecryptProject<Rhino3DProject>(data);
+
+    /// <summary>
     /// The hosts a project builds for: Rhino 8 and Rhino 7.
     /// </summary>
     public override IEnumerable<ProjectPackageBuild> PackageBuilds => new[] { CreateBuildTarget(FIRST_SUPPORTED_RHINO), s_r7Target };

@@ -153,6 +153,10 @@ namespace IOComponents
     public virtual void VariableParameterMaintenance() { }
     #endregion
 
+    /// <summary>The input named <paramref name="name"/> when it is present and of type T, else null.</summary>
+    protected static T Input<T>(GH_ComponentParamServer parameters, string name) where T : class, IGH_Param
+      => parameters.Input.FirstOrDefault(x => x.Name == name) as T;
+
     #region Top level
     /// <summary>
     /// The object at the top of this component's attributes (the component itself unless it is

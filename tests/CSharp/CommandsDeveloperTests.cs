@@ -635,5 +635,47 @@ namespace Tests
         finally { System.IO.Directory.Delete("C:", true); }
       }
     }
+    [Fact]
+    public void SelMirroredBlocksSelectsOnlyTheMirroredInstances()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        int idef = s.Doc.InstanceDefinitions.Add("Part", "", Point3d.Origin, new GeometryBase[] { new Circle(1).ToNurbsCurve() });
+        var plain = s.Doc.Objects.AddInstanceObject(idef, Transform.Translation(5, 0, 0));
+        var mirrored = s.Doc.Objects.AddInstanceObject(idef, Transform.Mirror(Plane.WorldYZ));
+        // A rotation keeps handedness, so it is not a mirror.
+        var turned = s.Doc.Objects.AddInstanceObject(idef, Transform.Rotation(Math.PI, Vector3d.ZAxis, Point3d.Origin));
+        s.Run("SelMirroredBlocks");
+        Assert.Contains("1 mirrored blocks selected.", s.Text);
+        Assert.Equal(new[] { mirrored }, s.Doc.Objects.GetSelectedObjects(false, false).Select(o => o.Id).ToArray());
+      }
+    }
+    [Fact]
+    public void HeadlessEventWatcherSeesHeadlessDocumentsOnlyWhenAsked()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        int before = RhinoDoc.OpenDocuments(true).Length;
+        s.Run("TestHeadlessEventWatcher");
+        Assert.Contains("TestHeadlessEventWatcher: ALL PASS", s.Text);
+        Assert.DoesNotContain("-> FAIL", s.Text);
+        // The headless document it made closed when disposed.
+        Assert.Equal(before, RhinoDoc.OpenDocuments(true).Length);
+      }
+    }
+    [Fact]
+    public void TestAndy2LeavesTheUndisposedHalfOfItsProvidersRegistered()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var registered = typeof(Rhino.Render.CustomRenderMeshes.RenderMeshProvider).GetProperty("Registered", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static);
+        System.Func<int> count = () => ((Array)registered.GetValue(null)).Length;
+        int before = count();
+        s.Run("TestAndy2");
+        Assert.Contains("Command TestAndy2: Success", s.Text);
+        // Of each pair the first is disposed right after registering; the second stays.
+        Assert.Equal(before + 100, count());
+      }
+    }
   }
 }

@@ -382,5 +382,70 @@ namespace Tests
         Assert.Equal(6, options.PointCount);
       }
     }
+    [Fact]
+    public void AddMissingBlockAttributeKeysGivesInstancesTheirBlocksAttributeKeys()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var text = TextEntity.Create("%<BlockAttributeText(\"Part\", \"Part number\", \"P-1\")>%", Plane.WorldXY, null, false, 0, 0);
+        var index = s.Doc.InstanceDefinitions.Add("Tag", "", Point3d.Origin, new GeometryBase[] { text });
+        var a = s.Doc.Objects.AddInstanceObject(index, Transform.Identity);
+        var b = s.Doc.Objects.AddInstanceObject(index, Transform.Translation(5, 0, 0));
+        s.Run("AddMissingBlockAttributeKeys " + a + " \"\"");
+        Assert.Equal("P-1", s.Doc.Objects.FindId(a).Attributes.GetUserString("Part"));
+        Assert.Null(s.Doc.Objects.FindId(b).Attributes.GetUserString("Part"));
+        Assert.Contains("One field key added", s.Text);
+
+        // The named callback the host calls for every instance of a block.
+        var args = new Rhino.Runtime.NamedParametersEventArgs();
+        args.Set("doc", s.Doc.RuntimeSerialNumber);
+        args.Set("idefId", s.Doc.InstanceDefinitions[index].Id);
+        Assert.True(Rhino.Runtime.HostUtils.ExecuteNamedCallback("AddMissingBlockAttributeKeys", args));
+        Assert.True(args.TryGetInt("fieldsAdded", out var added));
+        Assert.Equal(1, added);
+        Assert.Equal("P-1", s.Doc.Objects.FindId(b).Attributes.GetUserString("Part"));
+
+        s.Run("AddMissingBlockAttributeKeys " + a + " \"\"");
+        Assert.Contains("No missing field keys found", s.Text);
+        Assert.Contains("Command AddMissingBlockAttributeKeys: Nothing", s.Text);
+      }
+    }
+    [Fact]
+    public void SelHatchPatternSelectsHatchesByTypedNameOrByTheDialogsCheckedPattern()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        Hatch Square(double x, string pattern)
+        {
+          var loop = new Polyline(new[] { new Point3d(x, 0, 0), new Point3d(x + 1, 0, 0), new Point3d(x + 1, 1, 0), new Point3d(x, 1, 0), new Point3d(x, 0, 0) });
+          return Hatch.Create(loop.ToPolylineCurve(), s.Doc.HatchPatterns.FindName(pattern).Index, 0, 1, 0.001)[0];
+        }
+        var grid = s.Doc.Objects.AddHatch(Square(0, "Grid"));
+        var grid60 = s.Doc.Objects.AddHatch(Square(2, "Grid60"));
+        var solid = s.Doc.Objects.AddHatch(Square(4, "Solid"));
+        bool Selected(System.Guid id) => s.Doc.Objects.FindId(id).IsSelected(false) > 0;
+
+        // Typed names are wildcards: "grid*" takes Grid and Grid60, not Solid.
+        s.Run("-SelHatchPattern grid*");
+        Assert.True(Selected(grid) && Selected(grid60));
+        Assert.False(Selected(solid));
+        s.Doc.Objects.UnselectAll();
+
+        // Interactive: the checked pattern of the dialog.
+        System.EventHandler<Eto.Headless.ShowingEventArgs> answer = (sender, e) =>
+        {
+          if (!(e.Widget is Rhino.UI.Forms.CommandDialog dialog)) return;
+          var view = ((Eto.Forms.Container)dialog.Content).Children.OfType<Rhino.UI.Controls.HatchGridView>().Single();
+          view.HatchCollection.Single(h => h.Name == "Solid").Checked = true;
+          Assert.True(dialog.DefaultButton.Enabled);
+          dialog.OkButton.PerformClick();
+        };
+        Eto.Headless.HeadlessPlatform.Showing += answer;
+        try { s.Run("SelHatchPattern"); }
+        finally { Eto.Headless.HeadlessPlatform.Showing -= answer; }
+        Assert.True(Selected(solid));
+        Assert.False(Selected(grid) || Selected(grid60));
+      }
+    }
   }
 }

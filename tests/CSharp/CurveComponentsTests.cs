@@ -29,6 +29,10 @@ namespace Tests
     const string Cache = "fe6ffbec-78e6-494a-ae7e-3f2c04d6fc12";
     const string CacheAccess = "E875EDEA-33ED-4015-A075-C2A63A8FC567";
     const string CageMorph = "{4C4F3756-0500-4114-B76C-3F8097C95DFD}";
+    const string CageMorphHost = "{22B30609-8B3E-43E5-8A41-E32FCB8A9715}";
+    const string MorphObjects = "{8C48182C-5909-4784-8FEE-0416DDB0191C}";
+    const string ShrinkWrap = "{af684a85-eb3c-4d62-8931-cc2820855100}";
+    const string Make2D = "{96E40F6B-BA46-4102-BF15-EBF90471F4A0}";
 
     static readonly LineCurve Line10 = new LineCurve(new Point3d(0, 0, 0), new Point3d(10, 0, 0));
 
@@ -199,6 +203,118 @@ namespace Tests
       var morphed = ((Mesh)Values(c, 0).Single()).Vertices.ToPoint3dArray();
       Assert.Equal(0.0, morphed[0].DistanceTo(new Point3d(2, 2, 2)), 6);
       Assert.Equal(0.0, morphed[2].DistanceTo(new Point3d(4, 6, 4)), 6);
+    }
+
+    [Fact]
+    public void HostCageMorphsCarryMeshesAndCurvesInsideTheirCage()
+    {
+      var cage = Mesh.CreateFromBox(new BoundingBox(new Point3d(0, 0, 0), new Point3d(4, 4, 4)), 1, 1, 1);
+      var target = cage.DuplicateMesh();
+      target.Transform(Transform.Scale(Point3d.Origin, 2));
+      var inside = new Mesh();
+      inside.Vertices.Add(1, 1, 1);
+      inside.Vertices.Add(3, 1, 1);
+      inside.Vertices.Add(2, 3, 2);
+      inside.Faces.AddFace(0, 1, 2);
+      var triangles = cage.DuplicateMesh();
+      triangles.Faces.ConvertQuadsToTriangles();
+
+      // The component triangulates the reference cage; the target lines up with it vertex by vertex.
+      var m = Solve(CageMorphHost, inside, cage, target);
+      var morphed = ((Mesh)Values(m, 0).Single()).Vertices.ToPoint3dArray();
+      Assert.Equal(0.0, morphed[2].DistanceTo(new Point3d(4, 6, 4)), 6);
+
+      // Curves go through the host's cage morph; meshes keep their weights.
+      var g = Solve(MorphObjects, new object[] { new LineCurve(new Point3d(1, 1, 1), new Point3d(3, 2, 1)), inside }, triangles, target);
+      var values = Values(g, 0);
+      var line = Assert.IsType<LineCurve>(values[0]);
+      Assert.Equal(0.0, line.PointAtEnd.DistanceTo(new Point3d(6, 4, 2)), 6);
+      Assert.Equal(0.0, ((Mesh)values[1]).Vertices.ToPoint3dArray()[0].DistanceTo(new Point3d(2, 2, 2)), 6);
+    }
+  
+    [Fact]
+    public void ShrinkWrapWrapsPointsAndCurvesInOneMesh()
+    {
+      var corners = new BoundingBox(new Point3d(0, 0, 0), new Point3d(2, 2, 2)).GetCorners().Cast<object>().Append(new Point3d(1, 1, 1)).ToArray();
+      var wrap = (Mesh)Values(Solve(ShrinkWrap, (object)corners), 0).Single();
+      Assert.Equal(new Point3d(2, 2, 2), wrap.GetBoundingBox(true).Max);
+      Assert.DoesNotContain(new Point3d(1, 1, 1), wrap.Vertices.ToPoint3dArray());
+      // An offset grows the wrap outward.
+      var grown = (Mesh)Values(Solve(ShrinkWrap, (object)corners, null, 0.5), 0).Single();
+      Assert.True(grown.GetBoundingBox(true).Min.X < -0.1);
+      // A curve is first turned into a thin capped pipe.
+      var pipe = (Mesh)Values(Solve(ShrinkWrap, Line10), 0).Single();
+      var box = pipe.GetBoundingBox(true);
+      Assert.Equal(0.0, box.Min.X, 6);
+      Assert.Equal(10.0, box.Max.X, 6);
+      Assert.InRange(box.Max.Y, 1e-6, 0.1);
+    }
+
+    [Fact]
+    public void ShrinkWrapMeshesWithTheSettingsChosenInItsSettingsDialog()
+    {
+      var corners = new BoundingBox(new Point3d(0, 0, 0), new Point3d(2, 2, 2)).GetCorners().Cast<object>().ToArray();
+      var c = Solve(ShrinkWrap, (object)corners);
+      var settings = c.Params.Input[7];
+      var menu = new System.Windows.Forms.ContextMenuStrip();
+      settings.AppendMenuItems(menu);
+      var item = menu.Items.OfType<System.Windows.Forms.ToolStripMenuItem>().Single(m => m.Text == "Set Custom Mesher Settings");
+      // The user ticks Simple Planes in the dialog the menu opens, and accepts it.
+      int answered = 0;
+      using (var timer = new System.Windows.Forms.Timer { Interval = 50 })
+      {
+        timer.Tick += (s, e) =>
+        {
+          foreach (var dialog in System.Windows.Forms.Application.OpenForms.OfType<Grasshopper.GUI.GH_MeshingParameterDialog>().Where(f => f.Visible).ToList())
+          {
+            answered++;
+            Descendants(dialog).OfType<System.Windows.Forms.CheckBox>().Single(b => b.Name == "SimplePlanes").Checked = true;
+            Descendants(dialog).OfType<System.Windows.Forms.Button>().Single(b => b.DialogResult == System.Windows.Forms.DialogResult.OK).PerformClick();
+          }
+        };
+        timer.Start();
+        item.PerformClick();
+      }
+      Assert.Equal(1, answered);
+      // The chosen settings are what the solution read, and the wrap was made again with them.
+      var used = (Grasshopper.Rhinoceros.ModelMeshingParameters)settings.VolatileData.AllData(true).Single();
+      Assert.True(used.ToMeshingParameters(null).SimplePlanes);
+      Assert.Equal(new Point3d(2, 2, 2), ((Mesh)Values(c, 0).Single()).GetBoundingBox(true).Max);
+    }
+
+    static System.Collections.Generic.IEnumerable<System.Windows.Forms.Control> Descendants(System.Windows.Forms.Control root)
+    {
+      foreach (System.Windows.Forms.Control child in root.Controls)
+      {
+        yield return child;
+        foreach (var grandchild in Descendants(child)) yield return grandchild;
+      }
+    }
+
+    [Fact]
+    public void Make2DDrawsTheViewOnceSwitchedToAutomatic()
+    {
+      var top = new Rhino.DocObjects.ViewportInfo { IsParallelProjection = true };
+      top.SetCameraLocation(new Point3d(1, 1, 10));
+      top.SetCameraDirection(-Vector3d.ZAxis);
+      top.SetCameraUp(Vector3d.YAxis);
+      var box = Brep.CreateFromBox(new BoundingBox(new Point3d(0, 0, 0), new Point3d(2, 2, 2)));
+      var line = new LineCurve(new Point3d(5, 0, 5), new Point3d(5, 3, 5));
+      var c = Solve(Make2D, new object[] { box, line, new Point3d(1, 1, 1) }, null, top);
+      // A new Make2D waits for a trigger.
+      Assert.Empty(Values(c, 0));
+      var menu = new System.Windows.Forms.ContextMenuStrip();
+      c.AppendMenuItems(menu);
+      menu.Items.OfType<System.Windows.Forms.ToolStripMenuItem>().Single(m => m.Text == "Automatic").PerformClick();
+      // Seen from the top, the box's upright edges vanish; the rest lie flat on the world plane.
+      var curves = Values(c, 0).Cast<Curve>().ToList();
+      Assert.Equal(9, curves.Count);
+      Assert.All(curves, k => Assert.Equal(0.0, k.PointAtStart.Z, 9));
+      Assert.Equal(new object[] { 1, "Wire" }, new[] { Values(c, 1).Last(), Values(c, 2).Last() });
+      Assert.Equal(3.0, curves.Last().GetLength(), 9);
+      Assert.All(Values(c, 2).Take(8), d => Assert.Equal("Crease", d));
+      Assert.Empty(Values(c, 3));
+      Assert.Contains("not supported for hidden line drawings", Messages(c, GH_RuntimeMessageLevel.Warning));
     }
   }
 }

@@ -20,6 +20,10 @@ namespace Tests
     const string DraftingScale = "{accca90f-6fb7-4c68-b8f4-dcfa3a68dd6c}";
     const string MeshTextureCoordinates = "{2b4b1caa-1b57-4a0a-b543-6de92acff851}";
     const string ModelObject = "{d7071c97-bc7f-4966-beba-b7110064eebf}";
+    const string ModelBlockDefinition = "{eacece94-a2fa-4c51-9461-2baa582bc403}";
+    const string ExportBlockDefinition = "{72030d3d-12fc-4f1f-8565-c924781eef67}";
+    const string SimpleBitmapTexture = "{A02D6F38-A481-4B01-8626-4AAF0817DD6D}";
+    const string QueryModelLayers = "{1778F81A-DBAB-422C-9D84-98A5F6D260FB}";
 
     static PointCloud Cloud(params Point3d[] points) => new PointCloud(points);
 
@@ -97,6 +101,102 @@ namespace Tests
       var bad = Solve(ModelObject, null, new GH_Curve(new LineCurve(new Point3d(0, 0, 0), new Point3d(4, 0, 0))), "bad\nname");
       Assert.Contains("is not a valid object name", Messages(bad, GH_RuntimeMessageLevel.Warning));
       Assert.Empty(Values(bad, 0));
+    }
+
+    [Fact]
+    public void QueriesListTheLayersOfTheModelMatchingAName()
+    {
+      var query = Place(QueryModelLayers);
+      // A new model becomes the document the definitions work on.
+      var doc = new Rhino.RhinoDoc();
+      foreach (var name in new[] { "Walls", "Roof", "Wall Details", "Wall Old" })
+        doc.Layers.Add(name, System.Drawing.Color.Black);
+      doc.Layers.Delete(doc.Layers.FindName("Wall Old").Index, true);
+      Set(query, 0, "Wall*");
+      query.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Messages(query, GH_RuntimeMessageLevel.Error) + Messages(query, GH_RuntimeMessageLevel.Warning));
+      var layers = query.Params.Output[0].VolatileData.AllData(true).Cast<Grasshopper.Rhinoceros.ModelContent>().Select(x => x.Path.ToString()).ToArray();
+      Assert.Equal(new[] { "Walls", "Wall Details" }, layers);
+    }
+
+    [Fact]
+    public void RenderMakesABitmapTextureFromAnImageFile()
+    {
+      var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "oak-" + System.Guid.NewGuid().ToString("N") + ".png");
+      using (var image = new System.Drawing.Bitmap(4, 2)) image.Save(file, System.Drawing.Imaging.ImageFormat.Png);
+      try
+      {
+        // Without a name, the texture is named after its file.
+        var c = Solve(SimpleBitmapTexture, null, null, file);
+        Assert.Equal("", Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning));
+        Assert.IsType<Grasshopper.Rhinoceros.Render.ModelRenderTexture>(c.Params.Output[0].VolatileData.AllData(true).Single());
+        Assert.Equal(System.IO.Path.GetFileNameWithoutExtension(file), Values(c, 1).Single().ToString());
+        Assert.Equal(file, Values(c, 2).Single().ToString());
+        // A file of another format is refused.
+        c = Solve(SimpleBitmapTexture, null, "Oak", System.IO.Path.ChangeExtension(file, ".txt"));
+        Assert.Contains("is not the correct format", Messages(c, GH_RuntimeMessageLevel.Error));
+        Assert.Empty(Values(c, 0));
+      }
+      finally { System.IO.File.Delete(file); }
+    }
+
+    static int Input(IGH_Component c, string name) => c.Params.IndexOfInputParam(name);
+
+    /// <summary>A block definition of the mesh, wired into the export component writing the file.</summary>
+    static IGH_Component Export(Mesh mesh, string path, bool overwrite)
+    {
+      var block = Place(ModelBlockDefinition);
+      Set(block, Input(block, "Objects"), new GH_Mesh(mesh));
+      Set(block, Input(block, "Name"), "Part");
+      var export = Place(ExportBlockDefinition, block.OnPingDocument());
+      export.Params.Input[0].AddSource(block.Params.Output[0]);
+      Set(export, Input(export, "File Path"), path);
+      Set(export, Input(export, "Overwrite"), overwrite);
+      // The Export input is added from the component's menu (without it, its button exports).
+      var zui = (IGH_VariableParameterComponent)export;
+      export.Params.RegisterInputParam(zui.CreateParameter(GH_ParameterSide.Input, 4), 4);
+      Set(export, Input(export, "Export"), true);
+      export.OnPingDocument().NewSolution(false);
+      return export;
+    }
+
+    [Fact]
+    public void ExportWritesABlockDefinitionAsObjAndStlFiles()
+    {
+      var mesh = new Mesh();
+      mesh.Vertices.Add(0, 0, 0); mesh.Vertices.Add(2, 0, 0); mesh.Vertices.Add(2, 3, 0); mesh.Vertices.Add(0, 3, 0);
+      mesh.Faces.AddFace(0, 1, 2, 3);
+      var folder = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "io-export-" + System.Guid.NewGuid().ToString("N"));
+      System.IO.Directory.CreateDirectory(folder);
+      try
+      {
+        var obj = System.IO.Path.Combine(folder, "part.obj");
+        var c = Export(mesh, obj, false);
+        Assert.Equal("", Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning));
+        Assert.True((bool)Values(c, 2).Single());
+        var lines = System.IO.File.ReadAllLines(obj);
+        var vertices = lines.Where(l => l.StartsWith("v ")).Select(l => l.Substring(2)).ToArray();
+        Assert.Equal(new[] { "0 0 0", "2 0 0", "2 3 0", "0 3 0" }, vertices);
+        Assert.Equal(new[] { "f 1 2 3 4" }, lines.Where(l => l.StartsWith("f ")).ToArray());
+
+        // An existing file is kept unless Overwrite is set.
+        c = Export(mesh, obj, false);
+        Assert.Contains("already exists", Messages(c, GH_RuntimeMessageLevel.Warning));
+        Assert.False((bool)Values(c, 2).Single());
+
+        // STL is written in millimetres, a quad as two triangles (binary: 80-byte header, count).
+        var stl = System.IO.Path.Combine(folder, "part.stl");
+        c = Export(mesh, stl, true);
+        Assert.True((bool)Values(c, 2).Single());
+        var bytes = System.IO.File.ReadAllBytes(stl);
+        Assert.Equal(2u, System.BitConverter.ToUInt32(bytes, 80));
+        Assert.Equal(84 + 2 * 50, bytes.Length);
+
+        // An extension no exporter writes is an error.
+        c = Export(mesh, System.IO.Path.Combine(folder, "part.xyz"), true);
+        Assert.Contains("'.xyz' file extension is not supported", Messages(c, GH_RuntimeMessageLevel.Error));
+      }
+      finally { System.IO.Directory.Delete(folder, true); }
     }
   }
 }

@@ -7,6 +7,9 @@ using Rhino.Runtime.Code.Execution;
 using Rhino.Runtime.Code.Serialization.Json;
 using RhinoCodePlatform.Projects;
 using RhinoCodePlatform.Projects.Plugin;
+using RhinoCodePlatform.Rhino3D;
+using Grasshopper.Kernel;
+using Rhino.Runtime.Code.Platform;
 using Xunit;
 
 namespace Tests
@@ -41,6 +44,76 @@ namespace Tests
       int count = Rhino.RhinoDoc.ActiveDoc.Objects.Count;
       Assert.Equal("Success", registry.RunCommand("AddPoint"));
       Assert.Equal(count + 1, Rhino.RhinoDoc.ActiveDoc.Objects.Count);
+    }
+
+    static Rhino3DProject NewProject(string dir, string name)
+    {
+      var target = Rhino3DProject.CreateBuildTarget(8);
+      var settings = new Rhino3DProjectSettings(target) { BuildPath = new Uri(Path.Combine(dir, "build") + "/") };
+      var project = new Rhino3DProject(new Rhino.Runtime.Code.Platform.Host("Rhino3D", new Version(8, 11)), Guid.NewGuid(), settings);
+      project.Identity.Name = name;
+      return project;
+    }
+
+    [Fact]
+    public void HostPlugInRegistersTheProjectServer()
+    {
+      // The host loads the script runtime's plug-in, as at its start.
+      new Host.CommandRegistry().LoadAssembly(typeof(Rhino3DPlugIn).Assembly, TextWriter.Null);
+
+      var project = new Rhino3DProject();
+      var server = Assert.IsAssignableFrom<BaseRhino3DProjectServer>(project.Server);
+      Assert.Contains(server, RhinoCode.ProjectServers.WhereReads(new Uri("file:///tmp/points.rhproj")));
+
+      // A built plug-in hands the server its project as it carries it.
+      var dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-project-" + Guid.NewGuid().ToString("N"))).FullName;
+      var built = NewProject(dir, "Points");
+      var context = new InvokeContext();
+      context.Inputs["projectAssembly"] = GetType().Assembly;
+      context.Inputs["projectId"] = built.Id;
+      context.Inputs["projectData"] = Rhino3DProject.Serialize(built);
+      Assert.True(server.TryInvoke("plugins/v1/deserialize", context));
+      Assert.True(context.Outputs.TryGet("project", out Rhino3DProject read));
+      Assert.Equal(built.Id, read.Id);
+
+      // Unknown endpoints and missing inputs are not handled.
+      Assert.False(server.TryInvoke("plugins/v1/deserialize", new InvokeContext()));
+      Assert.False(server.TryInvoke("plugins/v0/none", context));
+    }
+
+    [Fact]
+    public void ScriptProjectBuildsIntoGrasshopperPlugin()
+    {
+      new Host.CommandRegistry().LoadAssembly(typeof(Rhino3DPlugIn).Assembly, TextWriter.Null);
+      var dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-project-" + Guid.NewGuid().ToString("N"))).FullName;
+      var components = Directory.CreateDirectory(Path.Combine(dir, "Points")).FullName;
+      File.WriteAllText(Path.Combine(components, "AddPoint.cs"), "// #! csharp\nRhino.RhinoDoc.ActiveDoc.Objects.AddPoint(1, 2, 3);\n");
+      File.WriteAllText(Path.Combine(components, "Broken.cs"), "// #! csharp\nint x = 1 +;\n");
+      var project = NewProject(dir, "PointTools");
+      project.Add(new Rhino3DComponentSource(new Uri(components + "/")));
+
+      project.Package(project.Host, project.Settings.PackageBuild, new Progress<ProgressReport>());
+
+      string gha = Path.Combine(dir, "build", project.Settings.PackageBuild.Slug, "PointTools.gha");
+      Assert.True(File.Exists(gha));
+      var assembly = Assembly.LoadFrom(gha);
+      var info = (GH_AssemblyInfo)Activator.CreateInstance(assembly.GetTypes().Single(t => typeof(GH_AssemblyInfo).IsAssignableFrom(t)));
+      Assert.Equal("PointTools", info.Name);
+      var built = assembly.GetTypes().Where(t => typeof(ProjectComponent).IsAssignableFrom(t))
+        .Select(t => (GH_Component)Activator.CreateInstance(t)).OrderBy(c => c.Name).ToArray();
+      Assert.Equal(new[] { "AddPoint", "Broken" }, built.Select(c => c.Name));
+      var component = built[0];
+      Assert.Equal("Points", component.SubCategory);
+
+      var document = new GH_Document { Enabled = true };
+      document.AddObject(component, false);
+      document.AddObject(built[1], false);
+      int count = Rhino.RhinoDoc.ActiveDoc.Objects.Count;
+      document.NewSolution(false);
+      Assert.Empty(component.RuntimeMessages(GH_RuntimeMessageLevel.Error));
+      Assert.Equal(count + 1, Rhino.RhinoDoc.ActiveDoc.Objects.Count);
+      // A script that does not compile is reported on its component.
+      Assert.NotEmpty(built[1].RuntimeMessages(GH_RuntimeMessageLevel.Error));
     }
   }
 }

@@ -94,7 +94,11 @@ namespace Tests
         {
           BeginDiscovery(form, "user@localhost");
           WaitForStep(model, "DiscoveryLicenseExpired");
-          form.Children.OfType<Button>().Single(b => b.Text == "Run Without Saving").PerformClick();
+          // The step is current before its content is on the form: wait for its button.
+          Button run = null;
+          var deadline = DateTime.UtcNow.AddSeconds(60);
+          while ((run = form.Children.OfType<Button>().FirstOrDefault(b => b.Text == "Run Without Saving")) == null && DateTime.UtcNow < deadline) Thread.Sleep(50);
+          run.PerformClick();
         });
         Assert.False(shown.result);
       }

@@ -118,21 +118,22 @@ Public Class SurfaceComponentsTests
   End Sub
 
   <Fact>
-  Public Sub CustomMeshSettingsReachAMesherSettingsParameter()
-    ' Custom Mesh Settings with Stitch off and a 90 degree Max Angle, wired into a Mesher Settings
-    ' parameter as a mesh component's settings input is.
+  Public Sub CustomMeshSettingsReachAMeshComponent()
+    ' Custom Mesh Settings with Stitch off and a 90 degree Max Angle, wired into the Settings input
+    ' of a mesh component (ShrinkWrap, from the curve library) that wraps four points.
     Dim document As New GH_Document() With {.Enabled = True}
     Dim custom As IGH_Component = Place("{4A0180E5-D8F9-46e7-BD34-CED804601462}", document, New GH_Boolean(False), Nothing, Nothing, Nothing, Nothing, Nothing, New GH_Number(0.5), New GH_Number(90.0))
-    Dim target As New Parameters.Param_MeshParameters()
-    document.AddObject(target, False)
+    Dim wrap As IGH_Component = Place("{af684a85-eb3c-4d62-8931-cc2820855100}", document, CObj(New Object() {Pt(0, 0, 0), Pt(2, 0, 0), Pt(0, 2, 0), Pt(0, 0, 2)}))
+    Dim target As IGH_Param = wrap.Params.Input(7)
     target.AddSource(custom.Params.Output(0))
     document.NewSolution(False)
-    Dim settings As MeshingParameters = DirectCast(target.VolatileData.AllData(True).Single(), GH_MeshingParameters).Value
+    Dim settings As MeshingParameters = DirectCast(target.VolatileData.AllData(True).Single(), Grasshopper.Rhinoceros.ModelMeshingParameters).ToMeshingParameters(Nothing)
     Assert.True(settings.JaggedSeams)
     Assert.Equal(Math.PI / 2, settings.GridAngle, 9)
     Assert.Equal(0.5, settings.Tolerance, 9)
     Assert.Equal(0.0, settings.RelativeTolerance, 9)
     Assert.Equal(400, settings.GridMaxCount)
+    Assert.Equal(4, DirectCast(Values(wrap, 0).Single(), Mesh).Vertices.Count)
   End Sub
 
   <Fact>

@@ -62,6 +62,15 @@ Namespace Grasshopper.GUI
       End Set
     End Property
     ''' <summary>Height the control needs at its current width.</summary>
+    ''' <summary>
+    ''' The colour slice of the picker's cube, in control coordinates.
+    ''' </summary>
+    <Browsable(False)>
+    Public ReadOnly Property SliceRectangle As Rectangle
+      Get
+        Return m_picker.Cube.Slice
+      End Get
+    End Property
     <Browsable(False)>
     Public ReadOnly Property DesiredHeight As Integer
       Get

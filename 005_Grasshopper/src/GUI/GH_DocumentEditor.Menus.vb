@@ -431,7 +431,6 @@ Namespace Grasshopper.GUI
       inner.CreateAutomaticClusterHooks()
       Dim box As RectangleF = doc.BoundingBox(True)
       Dim cluster As New GH_Cluster()
-      cluster.CreateAttributes()
       cluster.SetInternalDocument(inner)
       cluster.Attributes.Pivot = New PointF(box.X + 0.5F * box.Width, box.Y + 0.5F * box.Height)
       DeleteSelection()

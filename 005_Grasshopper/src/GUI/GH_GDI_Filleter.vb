@@ -249,6 +249,38 @@ Namespace Grasshopper.GUI
       Return rPath
     End Function
 
+    ''' <summary>
+    ''' The fillet arc at corner c1 between the legs from c0 and to c2: its box, start angle and
+    ''' sweep (GDI+ degrees). The radius is limited to half the shorter leg. False for a negative
+    ''' radius, a straight corner or legs too short for an arc.
+    ''' </summary>
+    Private Shared Function Ortho_Fillet_Segment(ByVal c0 As PointF, ByVal c1 As PointF, ByVal c2 As PointF, ByVal radius As Single, ByRef box As RectangleF, ByRef angle1 As Single, ByRef angle2 As Single) As Boolean
+      If radius <= 0 Then Return False
+      Dim l0 As Single = CSng(Math.Sqrt((c1.X - c0.X) ^ 2 + (c1.Y - c0.Y) ^ 2))
+      Dim l1 As Single = CSng(Math.Sqrt((c2.X - c1.X) ^ 2 + (c2.Y - c1.Y) ^ 2))
+      If l0 < 1 OrElse l1 < 1 Then Return False
+      Dim u0 As New PointF((c1.X - c0.X) / l0, (c1.Y - c0.Y) / l0)
+      Dim u1 As New PointF((c2.X - c1.X) / l1, (c2.Y - c1.Y) / l1)
+      Dim cross As Single = u0.X * u1.Y - u0.Y * u1.X
+      If Math.Abs(cross) < 0.01 Then Return False
+      Dim r As Single = Math.Min(radius, 0.5F * Math.Min(l0, l1))
+      ' The centre lies r back along the incoming leg and r along the outgoing one.
+      Dim centre As New PointF(c1.X - u0.X * r + u1.X * r, c1.Y - u0.Y * r + u1.Y * r)
+      box = New RectangleF(centre.X - r, centre.Y - r, 2 * r, 2 * r)
+      angle1 = CSng(Math.Atan2(-u1.Y, -u1.X) * 180.0 / Math.PI)
+      angle2 = If(cross > 0, 90.0F, -90.0F)
+      Return True
+    End Function
+    Private Shared Function Ortho_Fillet_Segment(ByVal c0 As Point, ByVal c1 As Point, ByVal c2 As Point, ByVal radius As Integer, ByRef box As Rectangle, ByRef angle1 As Integer, ByRef angle2 As Integer) As Boolean
+      Dim boxF As RectangleF
+      Dim a1, a2 As Single
+      If Not Ortho_Fillet_Segment(CType(c0, PointF), CType(c1, PointF), CType(c2, PointF), CSng(radius), boxF, a1, a2) Then Return False
+      box = Rectangle.Round(boxF)
+      angle1 = CInt(a1)
+      angle2 = CInt(a2)
+      Return True
+    End Function
+
   End Class
 
 End Namespace

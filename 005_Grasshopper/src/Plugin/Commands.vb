@@ -529,7 +529,8 @@ ShowEditorNow:
       AddHandler client.DownloadProgressChanged, AddressOf WebClientProgressChanged
       AddHandler client.DownloadDataCompleted, AddressOf WebClientDownloadCompleted
 
-      Dim uri As New Uri("http://files.example/grasshopper/1.0/docs/en/GrasshopperSDK.chm")
+      ' Where the documentation is downloaded from (a setting, this machine unless set).
+      Dim uri As New Uri(Instances.Settings.GetValue("Commands.SDKDocumentationUrl", "http://localhost/grasshopper/1.0/docs/en/GrasshopperSDK.chm"))
       client.DownloadDataAsync(uri)
       m_sdkdocs_state = GH_SDKDocDownloadState.Downloading
 

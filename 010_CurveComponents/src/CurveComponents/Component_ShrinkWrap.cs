@@ -202,7 +202,7 @@ namespace CurveComponents
         {
             // By default uses the document's preview meshing settings, or the library defaults
             // when there is no document. The Settings input can override them.
-            var mp = OnPingDocument()?.PreviewCurrentMeshParameters() ?? MeshingParameters.Default;
+            var mp = OnPingDocument()?.PreviewCurrentMeshParameters ?? MeshingParameters.Default;
             if (InPreSolve)
             {
                 var objs = new List<IGH_GeometricGoo>();

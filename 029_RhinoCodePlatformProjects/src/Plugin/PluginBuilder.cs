@@ -88,12 +88,12 @@ namespace RhinoCodePlatform.Projects.Plugin
       yield return CompileReference.FromPath(typeof(PluginBuilder).Assembly.Location);
     }
 
-    static string Literal(string text) => "@\"" + (text ?? string.Empty).Replace("\"", "\"\"") + "\"";
+    protected static string Literal(string text) => "@\"" + (text ?? string.Empty).Replace("\"", "\"\"") + "\"";
 
     /// <summary>
     /// "1.2.3-beta" as the four numbers an assembly version has.
     /// </summary>
-    static string ToAssemblyVersion(string version)
+    protected static string ToAssemblyVersion(string version)
     {
       var numbers = new string((version ?? string.Empty).TakeWhile(c => char.IsDigit(c) || c == '.').ToArray())
         .Split(new[] { '.' }, StringSplitOptions.RemoveEmptyEntries).Take(4).ToList();

@@ -123,6 +123,9 @@ namespace Rhino
 
     internal static void ClearItems() { s_typed.Clear(); }
 
+    /// <summary>Whether typed items are queued for the next prompts.</summary>
+    internal static bool HasItems => s_typed.Count > 0;
+
     /// <summary>Removes and returns the items still queued.</summary>
     internal static List<string> TakeItems()
     {

@@ -5,8 +5,9 @@ namespace Rhino
   {
     static RhinoDoc s_active;
 
-    /// <summary>A document reference handed out by the host may be disposed; the document itself stays open.</summary>
-    public void Dispose() { }
+    /// <summary>A document reference handed out by the host may be disposed; the document itself stays open. A headless
+    /// document belongs to its creator and closes (told only to the watchers that see headless documents).</summary>
+    public void Dispose() { if (IsHeadless && s_docs.Remove(this)) EventWatcher.RaiseClose(this); }
 
     public static RhinoDoc ActiveDoc
     {
@@ -31,6 +32,7 @@ namespace Rhino
       Views = new DocObjects.Tables.ViewTable(this);
       // A new (not headless) document is announced, as the host does for File New.
       if (!headless) NewDocument?.Invoke(null, new DocumentEventArgs(this));
+      EventWatcher.RaiseNew(this);
     }
 
     /// <summary>A new empty document that is not shown; the template is not read.</summary>
@@ -319,8 +321,9 @@ namespace Rhino
     public static event System.EventHandler<DocObjects.RhinoObjectSelectionEventArgs> DeselectObjects;
     public static event System.EventHandler<DocObjects.RhinoDeselectAllObjectsEventArgs> DeselectAllObjects;
 
-    internal void RaiseAdd(DocObjects.RhinoObject obj) { AddRhinoObject?.Invoke(this, new DocObjects.RhinoObjectEventArgs(obj)); }
-    internal void RaiseDelete(DocObjects.RhinoObject obj) { DeleteRhinoObject?.Invoke(this, new DocObjects.RhinoObjectEventArgs(obj)); }
+    // The static events leave headless documents out; the instance watchers (EventWatcher) may see them.
+    internal void RaiseAdd(DocObjects.RhinoObject obj) { if (!IsHeadless) AddRhinoObject?.Invoke(this, new DocObjects.RhinoObjectEventArgs(obj)); EventWatcher.RaiseAdd(this, obj); }
+    internal void RaiseDelete(DocObjects.RhinoObject obj) { if (!IsHeadless) DeleteRhinoObject?.Invoke(this, new DocObjects.RhinoObjectEventArgs(obj)); EventWatcher.RaiseDelete(this, obj); }
     internal void RaiseReplace(DocObjects.RhinoObject oldObject, DocObjects.RhinoObject newObject) { ReplaceRhinoObject?.Invoke(this, new DocObjects.RhinoReplaceObjectEventArgs(this, oldObject, newObject)); }
     internal void RaiseModifyAttributes(DocObjects.RhinoObject obj, DocObjects.ObjectAttributes oldAttributes, DocObjects.ObjectAttributes newAttributes)
     { ModifyObjectAttributes?.Invoke(this, new DocObjects.RhinoModifyObjectAttributesEventArgs(this, obj, oldAttributes, newAttributes)); }

@@ -190,7 +190,7 @@ Partial Public Class GH_AlignControl
     ' Clears any clip so the shadow and border cover the full bounds.
     e.Graphics.ResetClip()
 
-    GH_GraphicsUtil.RectangleShadow(e.Graphics, bounds, 20, 50)
+    GH_GraphicsUtil.ShadowRectangle(e.Graphics, bounds, 20, 50)
     e.Graphics.DrawRectangle(Pens.Black, bounds)
 
   End Sub
@@ -275,6 +275,28 @@ Partial Public Class GH_AlignControl
   End Class
   Private m_regions As New List(Of GH_ClickableRegion)
   Private m_hover_region As GH_ClickableRegion = Nothing
+
+  ''' <summary>
+  ''' Draws the outline of every clickable region, scaled from the base square onto bounds, and
+  ''' fills the one under the mouse.
+  ''' </summary>
+  Private Sub DrawRegions(ByVal G As Graphics, ByVal bounds As Rectangle)
+    Dim xform As New Drawing2D.Matrix()
+    xform.Translate(bounds.X, bounds.Y)
+    xform.Scale(bounds.Width / 100.0F, bounds.Height / 100.0F)
+    For Each region As GH_ClickableRegion In m_regions
+      Using path As Drawing2D.GraphicsPath = DirectCast(region.Path.Clone(), Drawing2D.GraphicsPath)
+        path.Transform(xform)
+        If region Is m_hover_region Then
+          Using fill As New SolidBrush(Color.FromArgb(80, Color.LightBlue))
+            G.FillPath(fill, path)
+          End Using
+        End If
+        G.DrawPath(Pens.Gray, path)
+      End Using
+    Next
+    xform.Dispose()
+  End Sub
 
   Private Property ActiveRegion() As GH_ClickableRegion
     Get

@@ -173,7 +173,7 @@ Namespace Grasshopper.GUI.Canvas
         If (TypeOf (obj) Is Special.GH_Scribble) Then Continue For
         If (TypeOf (obj) Is Special.GH_Group) Then Continue For
 
-        Dim r As Drawing.Rectangle = GH_Convert.ToRectangle(obj.Attributes.BoundingBox)
+        Dim r As Drawing.Rectangle = GH_Convert.ToRectangle(obj.Attributes.Bounds)
         r = MapRectangle(r)
         ' Shadow sits 2 pixels right of and below the box.
         r.Offset(2, 2)
@@ -188,7 +188,7 @@ Namespace Grasshopper.GUI.Canvas
         ElseIf (TypeOf (obj) Is Special.GH_Group) Then
           Continue For
         Else
-          Dim r As Drawing.Rectangle = GH_Convert.ToRectangle(obj.Attributes.BoundingBox)
+          Dim r As Drawing.Rectangle = GH_Convert.ToRectangle(obj.Attributes.Bounds)
           r = MapRectangle(r)
 
           ' Selection wins over message state. Active objects whose level is not Blank, Warning or
@@ -224,7 +224,7 @@ Namespace Grasshopper.GUI.Canvas
     ''' </summary>
     Private Sub Draw_Wires(ByVal G As Graphics, ByVal atts As IList(Of IGH_Attributes))
       For Each att As IGH_Attributes In atts
-        Dim param As IGH_Param = TryCast(att.Owner, IGH_Param)
+        Dim param As IGH_Param = TryCast(att.DocObject, IGH_Param)
         If (param Is Nothing) Then Continue For
 
         Dim gh_pt As PointF = MapPoint(att.InputGrip)

@@ -32,7 +32,7 @@ Partial Class GH_MultiColourPicker
         Me.btnAdd = New System.Windows.Forms.Button()
         Me.pnlPalette = New System.Windows.Forms.Panel()
         Me.lstPalette = New Grasshopper.GUI.Colours.GH_MultiColourPalette()
-        Me.ColourPicker = New Grasshopper.GUI.Colours.GH_ColourPicker()
+        Me.ColourPicker = New Grasshopper.GUI.GH_ColourPicker()
         Me.pnlButtons.SuspendLayout()
         Me.pnlPicker.SuspendLayout()
         Me.tblButtons.SuspendLayout()
@@ -190,6 +190,6 @@ Partial Class GH_MultiColourPicker
     Friend WithEvents tblButtons As System.Windows.Forms.TableLayoutPanel
     Friend WithEvents btnAdd As System.Windows.Forms.Button
     Friend WithEvents btnDelete As System.Windows.Forms.Button
-    Friend WithEvents ColourPicker As Grasshopper.GUI.Colours.GH_ColourPicker
+    Friend WithEvents ColourPicker As Grasshopper.GUI.GH_ColourPicker
 End Class
 End Namespace

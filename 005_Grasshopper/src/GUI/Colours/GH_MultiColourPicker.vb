@@ -123,7 +123,7 @@ Public Class GH_MultiColourPicker
     lstPalette.Refresh()
   End Sub
 
-  Private Sub clrPicker_ColourChanged(sender As Object, e As GH_ColourPickerEventArgs) Handles ColourPicker.ColourChanged
+  Private Sub clrPicker_ColourChanged(sender As Object, e As Base.GH_ColourPickerEventArgs) Handles ColourPicker.ColourChanged
     ' Picker edits apply only to active swatches. Every active swatch gets the same colour.
     If lstPalette.AnyActiveBuckets() Then
       Dim active As List(Of GH_ColourBucket) = lstPalette.ActiveBuckets()
@@ -135,7 +135,7 @@ Public Class GH_MultiColourPicker
     End If
   End Sub
 
-  Private Sub clrPicker_MouseDoubleClick(sender As Object, e As MouseEventArgs)
+  Private Sub clrPicker_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles ColourPicker.MouseDoubleClick
     If ColourPicker.SliceRectangle.Contains(e.Location) Then btnAdd.PerformClick()
   End Sub
 

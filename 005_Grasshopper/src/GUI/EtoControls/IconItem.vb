@@ -27,6 +27,7 @@ Namespace Grasshopper.GUI.EtoControls
     End Property
 
     Public Sub New()
+      MyBase.New()
       Spacing = 2
 
       imageView = New Eto.Forms.ImageView()

@@ -91,6 +91,32 @@ Namespace Grasshopper.GUI.Script
       Return Task.FromResult(code)
     End Function
 
+    ''' <summary>Appends lines of code to the last editable block.</summary>
+    Public Sub AppendSourceCode(ByVal code As IEnumerable(Of String))
+      If m_boxes.Count = 0 OrElse code Is Nothing Then Return
+      Dim box As Windows.Forms.TextBox = m_boxes(m_boxes.Count - 1)
+      box.AppendText(String.Join(Environment.NewLine, code) & Environment.NewLine)
+    End Sub
+
+    ''' <summary>The font of the code boxes.</summary>
+    Public Property EditorFont As Font
+      Get
+        Return If(m_boxes.Count = 0, Font, m_boxes(0).Font)
+      End Get
+      Set(ByVal value As Font)
+        For Each box As Windows.Forms.TextBox In m_boxes
+          box.Font = value
+        Next
+      End Set
+    End Property
+
+    ''' <summary>The window that shows the editor (this form).</summary>
+    Public ReadOnly Property EditorImplementation As Object
+      Get
+        Return Me
+      End Get
+    End Property
+
     Public Sub CenterFormOnCursor(ByVal limitToScreen As Boolean)
       GH_WindowsFormUtil.CenterFormOnCursor(Me, limitToScreen)
     End Sub

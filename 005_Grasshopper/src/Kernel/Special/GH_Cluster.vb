@@ -1,7 +1,13 @@
+Imports GH_IO.Serialization
+Imports Grasshopper.Kernel.Data
+Imports Grasshopper.Kernel.Parameters
+Imports Grasshopper.Kernel.Types
+
 Namespace Grasshopper.Kernel.Special
   ''' <summary>
   ''' A component that holds a document of its own. The cluster is identified by the id of that
-  ''' document and, when it was loaded from a file, by the file path.
+  ''' document and, when it was loaded from a file, by the file path. Each input hook of the inner
+  ''' document is an input of the cluster and each output hook an output, in the hooks' order.
   ''' </summary>
   Public Class GH_Cluster
     Inherits GH_Component
@@ -10,6 +16,8 @@ Namespace Grasshopper.Kernel.Special
     Private m_documentId As Guid = Guid.Empty
     Private m_filePath As String = Nothing
     Private m_previewContent As Boolean = True
+    Private ReadOnly m_inputIds As New List(Of Guid)
+    Private ReadOnly m_outputIds As New List(Of Guid)
 
     Public Sub New()
       MyBase.New("Cluster", "Cluster", "Contains a cluster of objects", "Params", "Util")
@@ -28,11 +36,54 @@ Namespace Grasshopper.Kernel.Special
       End Get
     End Property
 
-    ''' <summary>Replaces the internal document; the cluster takes the document's id.</summary>
+    ''' <summary>
+    ''' Replaces the internal document; the cluster takes the document's id and one parameter per
+    ''' hook of the document (typed as the params the hook feeds or reads, else generic).
+    ''' </summary>
     Public Sub SetInternalDocument(ByVal document As GH_Document)
       m_internalDocument = document
       m_documentId = If(document Is Nothing, Guid.Empty, document.DocumentID)
+      Params.Clear()
+      m_inputIds.Clear()
+      m_outputIds.Clear()
+      If document IsNot Nothing Then
+        Dim inputs As GH_ClusterInputHook() = document.ClusterInputHooks()
+        If inputs IsNot Nothing Then
+          For Each hook As GH_ClusterInputHook In inputs
+            Params.RegisterInputParam(HookParameter(hook, hook.Recipients, "Input", "in", Params.Input.Count))
+            m_inputIds.Add(hook.InstanceGuid)
+          Next
+        End If
+        Dim outputs As GH_ClusterOutputHook() = document.ClusterOutputHooks()
+        If outputs IsNot Nothing Then
+          For Each hook As GH_ClusterOutputHook In outputs
+            Params.RegisterOutputParam(HookParameter(hook, hook.Sources, "Output", "out", Params.Output.Count))
+            m_outputIds.Add(hook.InstanceGuid)
+          Next
+        End If
+      End If
+      Params.OnParametersChanged()
     End Sub
+
+    ''' <summary>
+    ''' A copy of the one param a hook is wired to, else a generic param; the hook's own names win.
+    ''' </summary>
+    Private Shared Function HookParameter(ByVal hook As GH_ClusterHook, ByVal wired As IList(Of IGH_Param), ByVal name As String, ByVal nick As String, ByVal index As Integer) As IGH_Param
+      Dim param As IGH_Param
+      If wired.Count = 1 AndAlso Not TypeOf wired(0) Is GH_ClusterHook Then
+        param = GH_ComponentParamServer.CreateDuplicate(wired(0))
+      Else
+        param = New Param_GenericObject()
+        param.Name = String.Format("{0} {1}", name, index + 1)
+        param.NickName = String.Format("{0} {1}", nick, index + 1)
+        param.Description = String.Format("Cluster {0} parameter", name.ToLowerInvariant())
+      End If
+      param.NewInstanceGuid()
+      If Not String.IsNullOrEmpty(hook.CustomName) Then param.Name = hook.CustomName
+      If Not String.IsNullOrEmpty(hook.CustomNickName) Then param.NickName = hook.CustomNickName
+      If Not String.IsNullOrEmpty(hook.CustomDescription) Then param.Description = hook.CustomDescription
+      Return param
+    End Function
 
     Public ReadOnly Property DocumentId As Guid
       Get
@@ -66,10 +117,74 @@ Namespace Grasshopper.Kernel.Special
     Protected Overrides Sub RegisterOutputParams(ByVal pManager As GH_OutputParamManager)
     End Sub
 
-    ''' <summary>Solves the internal document.</summary>
+    ''' <summary>
+    ''' Solves the internal document once per solution: the input trees go into the input hooks,
+    ''' the document is solved, and the output hooks' trees come out.
+    ''' </summary>
     Protected Overrides Sub SolveInstance(ByVal DA As IGH_DataAccess)
+      DA.DisableGapLogic()
+      If DA.Iteration > 0 Then Return
       If m_internalDocument Is Nothing Then Return
+
+      For i As Integer = 0 To Math.Min(Params.Input.Count, m_inputIds.Count) - 1
+        Dim hook As GH_ClusterInputHook = TryCast(m_internalDocument.FindObject(m_inputIds(i), True), GH_ClusterInputHook)
+        If hook Is Nothing Then
+          AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Cluster input hook could not be found")
+          Continue For
+        End If
+        Dim data As IGH_Structure = Params.Input(i).VolatileData
+        Dim tree As New GH_Structure(Of IGH_Goo)()
+        For p As Integer = 0 To data.PathCount - 1
+          Dim path As GH_Path = data.Paths(p)
+          tree.EnsurePath(path)
+          For Each item As Object In data.Branch(p)
+            tree.Append(TryCast(item, IGH_Goo), path)
+          Next
+        Next
+        hook.SetPlaceholderData(tree)
+        hook.ExpireSolution(False)
+      Next
+
+      m_internalDocument.Enabled = True
       m_internalDocument.NewSolution(False)
+      m_internalDocument.Enabled = False
+
+      For i As Integer = 0 To Math.Min(Params.Output.Count, m_outputIds.Count) - 1
+        Dim hook As IGH_Param = TryCast(m_internalDocument.FindObject(m_outputIds(i), True), IGH_Param)
+        If hook Is Nothing Then
+          AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Cluster output hook could not be found")
+          Continue For
+        End If
+        Params.Output(i).AddVolatileDataTree(hook.VolatileData)
+      Next
     End Sub
+
+    ''' <summary>The internal document goes in a chunk of its own, with the parameters.</summary>
+    Public Overrides Function Write(ByVal writer As GH_IWriter) As Boolean
+      If m_internalDocument IsNot Nothing Then m_internalDocument.Write(writer.CreateChunk("InternalDocument"))
+      Params.WriteAllParameterData(writer)
+      Return MyBase.Write(writer)
+    End Function
+
+    ''' <summary>
+    ''' Reads the internal document back and pairs its hooks with the parameters read.
+    ''' </summary>
+    Public Overrides Function Read(ByVal reader As GH_IReader) As Boolean
+      Dim chunk As GH_IReader = reader.FindChunk("InternalDocument")
+      If chunk IsNot Nothing Then
+        Dim document As New GH_Document()
+        If document.Read(chunk) Then
+          SetInternalDocument(document)
+        Else
+          reader.AddMessage("Cluster deserialization failed", GH_Message_Type.error)
+        End If
+      End If
+      Dim inputIds As New List(Of Guid)(m_inputIds)
+      Dim outputIds As New List(Of Guid)(m_outputIds)
+      If Not Params.ReadAllParameterData(reader) Then Return False
+      m_inputIds.Clear() : m_inputIds.AddRange(inputIds)
+      m_outputIds.Clear() : m_outputIds.AddRange(outputIds)
+      Return MyBase.Read(reader)
+    End Function
   End Class
 End Namespace

@@ -110,6 +110,19 @@ Namespace Grasshopper.Kernel.Special
       End Get
     End Property
 
+    ''' <summary>
+    ''' The scribble's text as an outline at its bounds (for overviews that draw it scaled);
+    ''' Nothing when there is no text.
+    ''' </summary>
+    Public ReadOnly Property ScribblePath As Drawing2D.GraphicsPath
+      Get
+        If String.IsNullOrEmpty(Owner.Text) Then Return Nothing
+        Dim path As New Drawing2D.GraphicsPath()
+        path.AddString(Owner.Text, Owner.Font.FontFamily, CInt(Owner.Font.Style), Owner.Font.SizeInPoints * 96.0F / 72.0F, Bounds.Location, StringFormat.GenericDefault)
+        Return path
+      End Get
+    End Property
+
     Protected Overrides Sub Layout()
       Dim size As SizeF = GH_FontServer.MeasureString(Owner.Text, Owner.Font)
       Bounds = New RectangleF(Pivot, New SizeF(Math.Max(10, size.Width), Math.Max(10, size.Height)))

@@ -71,6 +71,22 @@ Namespace Grasshopper.Kernel.Special
 
         End Sub
 
+        ''' <summary>
+        ''' Source mask box, icon box and target mask box side by side from the pivot; each mask box
+        ''' is as wide as its text plus a margin, at least 50 wide.
+        ''' </summary>
+        Protected Overrides Sub Layout_Internal()
+            Dim src As String = If(Me.m_owner.LexSource Is Nothing, "<mask>", Me.m_owner.LexSource.Mask)
+            Dim tar As String = If(Me.m_owner.LexTarget Is Nothing, "<mask>", Me.m_owner.LexTarget.Mask)
+            Dim src_w As Single = Math.Max(50.0F, GH_FontServer.StringWidth(src, GH_FontServer.Standard) + 10.0F)
+            Dim tar_w As Single = Math.Max(50.0F, GH_FontServer.StringWidth(tar, GH_FontServer.Standard) + 10.0F)
+
+            Me._source_rec = New RectangleF(Me.m_pivot.X, Me.m_pivot.Y, src_w, 24.0F)
+            Me.m_contentbox = New RectangleF(Me._source_rec.Right + 2.0F, Me.m_pivot.Y, 24.0F, 24.0F)
+            Me._target_rec = New RectangleF(Me.m_contentbox.Right + 2.0F, Me.m_pivot.Y, tar_w, 24.0F)
+            Me.m_boundingbox = RectangleF.Union(Me._source_rec, Me._target_rec)
+        End Sub
+
         Protected Overrides Sub Render_CreateUIObjects(iCanvas As GH_Canvas)
 
             ' An Error message level switches all three capsules to the Error palette. This only

@@ -79,6 +79,8 @@ namespace Rhino.DocObjects
     public string FamilyName { get; }
     /// <summary>The name of the family the regular, bold, italic and bold italic faces share.</summary>
     public string QuartetName => FamilyName;
+    /// <summary>The quartet name in English (font names here have no localised forms).</summary>
+    public string EnglishQuartetName => QuartetName;
     public string FaceName => FamilyName;
     /// <summary>The name the font is asked for by (its LOGFONT face name).</summary>
     public string LogfontName => FamilyName;

@@ -93,6 +93,8 @@ namespace Rhino.Geometry
     public bool TextIsWrapped { get; set; }
     public void SetRichText(string rtfText, DimensionStyle dimstyle) { RichText = rtfText; if (dimstyle != null && DimensionStyleId == Guid.Empty) DimensionStyleId = dimstyle.Id; }
     public double FormatWidth { get; set; }
+    /// <summary>Lays the text out in lines of the format width. The stand-in keeps no text layout, and the text keeps its own paragraphs, as the host keeps its soft breaks out of the plain text.</summary>
+    public void WrapText() { }
     public double TextRotationRadians { get; set; }
 
     /// <summary>The scale annotations are drawn at: the style's dimension scale (model space).</summary>

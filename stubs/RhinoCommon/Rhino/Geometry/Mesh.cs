@@ -461,6 +461,7 @@ namespace Rhino.Geometry
     /// <summary>The limit surface of a subdivision object is not evaluated: null.</summary>
     public static Mesh CreateFromSubD(SubD subd) { return null; }
     public static Mesh CreateFromSubD(SubD subd, int displayDensity) { return null; }
+    public static Mesh CreateFromSubD(SubD subd, SubDDisplayParameters.Density density) { return CreateFromSubD(subd, (int)density); }
     /// <summary>A grid of quads sampled over the surface's domain.</summary>
     public static Mesh CreateFromSurface(Surface surface) { return CreateFromSurface(surface, null); }
     public static Mesh CreateFromSurface(Surface surface, MeshingParameters meshingParameters)

@@ -28,6 +28,8 @@ namespace Rhino.Geometry
     public uint DisplayDensity(SubD subd) { return m_density; }
     /// <summary>True when the density counts divisions per face regardless of the object's face count.</summary>
     public bool DisplayDensityIsAbsolute { get; private set; }
+    /// <summary>True when the density adapts to the object's face count (the opposite of absolute).</summary>
+    public bool DisplayDensityIsAdaptive => !DisplayDensityIsAbsolute;
     public void SetAdaptiveDisplayDensity(uint adaptiveDisplayDensity) { m_density = ClampDisplayDensity(adaptiveDisplayDensity); DisplayDensityIsAbsolute = false; }
     public void SetAbsoluteDisplayDensity(uint absoluteDisplayDensity) { m_density = ClampDisplayDensity(absoluteDisplayDensity); DisplayDensityIsAbsolute = true; }
     public static SubDDisplayParameters CreateFromDisplayDensity(uint adaptiveSubDDisplayDensity) { var p = new SubDDisplayParameters(); p.SetAdaptiveDisplayDensity(adaptiveSubDDisplayDensity); return p; }

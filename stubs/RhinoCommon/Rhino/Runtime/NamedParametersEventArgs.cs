@@ -47,6 +47,8 @@ namespace Rhino.Runtime
     public bool TryGetWindowHandle(string name, out IntPtr value) { return TryGet(name, out value); }
     /// <summary>A pointer set with Set(name, IntPtr).</summary>
     public bool TryGetUnmangedPointer(string name, out IntPtr value) { return TryGet(name, out value); }
+    public void Set(string name, IEnumerable<DocObjects.RhinoObject> values) { m_values[name] = new List<DocObjects.RhinoObject>(values).ToArray(); }
+    public bool TryGetRhinoObjects(string name, out DocObjects.RhinoObject[] value) { return TryGet(name, out value); }
     public bool TryGetStrings(string name, out string[] value) { return TryGet(name, out value); }
     public bool TryGetGuids(string name, out Guid[] value) { return TryGet(name, out value); }
     public bool TryGetViewport(string name, out DocObjects.ViewportInfo value) { return TryGet(name, out value); }

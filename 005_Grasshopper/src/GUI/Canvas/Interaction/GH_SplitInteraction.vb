@@ -3,7 +3,6 @@ Imports System.Drawing
 Imports System.Windows.Forms
 Imports Grasshopper.Kernel
 Imports Grasshopper.Kernel.Undo
-Imports Rhino.Geometry
 
 Namespace Grasshopper.GUI.Canvas.Interaction
   ''' <summary>
@@ -63,7 +62,7 @@ Namespace Grasshopper.GUI.Canvas.Interaction
           objs.Add(att.DocObject)
         Next
         ' Created before any pivot is changed, while every node still sits where it started.
-        Me.m_undoRecord = Me.m_canvas.Document.UndoUtil.CreatePivotEvent("Split", objs)
+        Me.m_undoRecord = Me.m_Owner.Document.UndoUtil.CreatePivotEvent("Split", objs)
 
         AddHandler canvas.CanvasPostPaintObjects, New GH_Canvas.CanvasPostPaintObjectsEventHandler(AddressOf Me.CanvasPostPaintObjects)
         canvas.StartAutoPan()
@@ -71,9 +70,9 @@ Namespace Grasshopper.GUI.Canvas.Interaction
     End Sub
 
     Public Overrides Sub Destroy()
-      m_canvas.StopAutoPan()
+      m_Owner.StopAutoPan()
 
-      RemoveHandler Me.m_canvas.CanvasPostPaintObjects, New GH_Canvas.CanvasPostPaintObjectsEventHandler(AddressOf Me.CanvasPostPaintObjects)
+      RemoveHandler Me.m_Owner.CanvasPostPaintObjects, New GH_Canvas.CanvasPostPaintObjectsEventHandler(AddressOf Me.CanvasPostPaintObjects)
       MyBase.Destroy()
     End Sub
 #End Region
@@ -85,7 +84,7 @@ Namespace Grasshopper.GUI.Canvas.Interaction
       ' m_p0.
       m_p1 = e.CanvasLocation
 
-      If m_active = False Then Return GH_ObjectResponse.Ignore
+      If m_IsActive = False Then Return GH_ObjectResponse.Ignore
 
       SplitObjects()
       sender.Refresh()
@@ -94,7 +93,7 @@ Namespace Grasshopper.GUI.Canvas.Interaction
     End Function
     Public Overrides Function RespondToMouseUp(sender As GH_Canvas, e As GH_CanvasMouseEvent) As GH_ObjectResponse
       'Don't record an event if the mouse hasn't been moved.
-      If e.CanvasLocation <> m_canvas_mousedown AndAlso Me.m_undoRecord IsNot Nothing Then
+      If e.CanvasLocation <> m_CanvasMouseDown AndAlso Me.m_undoRecord IsNot Nothing Then
         sender.Document.UndoUtil.RecordEvent(Me.m_undoRecord)
       End If
       Owner.Document.Modified()

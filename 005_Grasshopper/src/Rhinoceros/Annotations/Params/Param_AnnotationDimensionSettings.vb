@@ -1,5 +1,3 @@
-#If RHINO_SDK Then
-
 Imports Grasshopper.Kernel
 Imports Grasshopper.Rhinoceros.Params
 
@@ -48,5 +46,3 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
   End Class
 
 End Namespace
-
-#End If

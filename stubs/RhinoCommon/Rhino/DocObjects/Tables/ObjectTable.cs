@@ -203,6 +203,7 @@ namespace Rhino.DocObjects.Tables
       return this.Where(o => string.Equals(o.Attributes.GetUserString(key), value, cmp) || string.Equals(o.Geometry.GetUserString(key), value, cmp)).ToArray();
     }
     public IEnumerable<T> GetObjectsByType<T>() where T : RhinoObject { return this.OfType<T>().ToList(); }
+    public IEnumerable<T> GetObjectsByType<T>(ObjectEnumeratorSettings settings) where T : RhinoObject { return GetObjectList(settings).OfType<T>().ToList(); }
     /// <summary>Objects whose geometry and/or attributes hold the key with a value matching the pattern (* and ? wildcards).</summary>
     public RhinoObject[] FindByUserString(string key, string value, bool caseSensitive, bool searchGeometry, bool searchAttributes, ObjectType filter)
     {

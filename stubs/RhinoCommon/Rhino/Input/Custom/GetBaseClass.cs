@@ -36,7 +36,9 @@ namespace Rhino.Input.Custom
     public void AcceptEnterWhenDone(bool enable) { m_enter_when_done = enable; }
     public void AcceptCustomMessage(bool enable) { }
     public void EnableTransparentCommands(bool enable) { }
-    public void SetWaitDuration(int milliseconds) { }
+    /// <summary>A prompt with a wait duration gives Timeout when nothing is typed for it within that time.</summary>
+    public void SetWaitDuration(int milliseconds) { m_wait_duration = milliseconds; }
+    int m_wait_duration;
     public void SetDefaultNumber(double defaultNumber) { m_default_number = defaultNumber; }
     public void SetDefaultInteger(int defaultValue) { m_default_number = defaultValue; }
     public void SetDefaultString(string defaultValue) { m_default_string = defaultValue; }
@@ -215,6 +217,8 @@ namespace Rhino.Input.Custom
       for (; ; )
       {
         RhinoApp.WriteLine(PromptText());
+        // Nothing typed ahead for a timed prompt: the windows handle their messages meanwhile.
+        if (m_wait_duration > 0 && !RhinoApp.HasItems) { RhinoApp.Wait(m_wait_duration); return m_result = GetResult.Timeout; }
         var item = RhinoApp.ReadItem();
         if (item == null) return m_result = GetResult.Cancel;
         if (item.Length == 0)

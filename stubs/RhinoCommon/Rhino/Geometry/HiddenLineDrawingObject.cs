@@ -1,0 +1,10 @@
+// Stand-in for the host's record of one object added to a hidden-line drawing.
+namespace Rhino.Geometry
+{
+  public class HiddenLineDrawingObject
+  {
+    internal HiddenLineDrawingObject(GeometryBase geometry, object tag) { Geometry = geometry; Tag = tag; }
+    public GeometryBase Geometry { get; }
+    public object Tag { get; }
+  }
+}

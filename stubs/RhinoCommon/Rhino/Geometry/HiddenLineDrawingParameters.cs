@@ -1,0 +1,36 @@
+// Stand-in for the host's hidden-line drawing settings: the view, clipping planes and the geometry to draw.
+using System.Collections.Generic;
+
+namespace Rhino.Geometry
+{
+  public class HiddenLineDrawingParameters
+  {
+    internal DocObjects.ViewportInfo m_viewport;
+    internal readonly List<Plane> m_clipping_planes = new List<Plane>();
+    internal readonly List<HiddenLineDrawingObject> m_objects = new List<HiddenLineDrawingObject>();
+
+    public double AbsoluteTolerance { get; set; } = 0.001;
+    public bool IncludeTangentEdges { get; set; }
+    public bool IncludeTangentSeams { get; set; }
+    public bool IncludeHiddenCurves { get; set; } = true;
+    public bool Flatten { get; set; }
+
+    public bool SetViewport(DocObjects.ViewportInfo viewport)
+    {
+      if (viewport == null || !viewport.IsValidCamera) return false;
+      m_viewport = new DocObjects.ViewportInfo(viewport);
+      return true;
+    }
+    public void AddClippingPlane(Plane plane) { m_clipping_planes.Add(plane); }
+
+    /// <summary>Curves, breps, extrusions and meshes are drawn; other geometry is refused.</summary>
+    public bool AddGeometry(GeometryBase geometry, Transform xform, object tag)
+    {
+      if (!(geometry is Curve || geometry is Brep || geometry is Extrusion || geometry is Mesh)) return false;
+      var copy = geometry.Duplicate();
+      if (!xform.IsIdentity) copy.Transform(xform);
+      m_objects.Add(new HiddenLineDrawingObject(copy, tag));
+      return true;
+    }
+  }
+}

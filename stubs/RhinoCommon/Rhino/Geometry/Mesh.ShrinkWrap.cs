@@ -1,0 +1,32 @@
+// Stand-in for the host's ShrinkWrap mesher: the inputs are wrapped in the convex hull of their
+// points, whose vertices are then moved along their normals by the offset.
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading;
+
+namespace Rhino.Geometry
+{
+  public partial class Mesh
+  {
+    public static Mesh ShrinkWrap(PointCloud pointCloud, ShrinkWrapParameters parameters, CancellationToken cancellationToken)
+    {
+      return pointCloud == null ? null : ShrinkWrapPoints(pointCloud.GetPoints(), parameters);
+    }
+    public static Mesh ShrinkWrap(IEnumerable<Mesh> meshes, ShrinkWrapParameters parameters, CancellationToken cancellationToken)
+    {
+      return meshes == null ? null : ShrinkWrapPoints(meshes.Where(m => m != null).SelectMany(m => m.Vertices.ToPoint3dArray()), parameters);
+    }
+    static Mesh ShrinkWrapPoints(IEnumerable<Point3d> points, ShrinkWrapParameters parameters)
+    {
+      var hull = CreateConvexHull3D(points, out _, RhinoMath.SqrtEpsilon, 0.0);
+      if (hull == null) return null;
+      var offset = parameters?.Offset ?? 0.0;
+      if (offset != 0.0 && hull.Normals.ComputeNormals())
+      {
+        for (int i = 0; i < hull.Vertices.Count; i++)
+          hull.Vertices.SetVertex(i, hull.Vertices.Point3dAt(i) + (Vector3d)hull.Normals[i] * offset);
+      }
+      return hull;
+    }
+  }
+}

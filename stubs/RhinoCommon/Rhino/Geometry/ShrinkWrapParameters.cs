@@ -1,0 +1,13 @@
+// Stand-in for the host's ShrinkWrap settings.
+namespace Rhino.Geometry
+{
+  public class ShrinkWrapParameters
+  {
+    public double TargetEdgeLength { get; set; }
+    public bool FillHolesInInputObjects { get; set; } = true;
+    public double Offset { get; set; }
+    public int SmoothingIterations { get; set; }
+    public int PolygonOptimization { get; set; } = 10;
+    public bool PreserveColors { get; set; }
+  }
+}
