@@ -386,6 +386,10 @@ namespace Commands.Commands.Patch
 	enum PatchContinuity
 	{
 		/// <summary>
+		/// No continuity set; below Internal.
+		/// </summary>
+		None = -2,
+		/// <summary>
 		/// Internal lies outside the 0 to 2 range used by the G levels.
 		/// </summary>
 		Internal = -1,

@@ -27,6 +27,13 @@ Namespace Grasshopper
       If doc IsNot Nothing Then doc.Views.Redraw()
     End Sub
 
+    ''' <summary>The icon of the bake command and of components that bake.</summary>
+    Public Shared ReadOnly Property BakeIcon24 As System.Drawing.Bitmap
+      Get
+        Return My.Resources.Res_WheelMenu.Bake_24x24
+      End Get
+    End Property
+
     ''' <summary>Gets whether the session runs without an editor window.</summary>
     Public Shared ReadOnly Property RunningHeadless As Boolean
       Get

@@ -3,6 +3,7 @@ using Rhino.Runtime.Code;
 using Rhino.Runtime.Code.Languages;
 using Rhino.Runtime.Code.Projects;
 using Rhino.Runtime.Code.Serialization;
+using Rhino.Runtime.Code.Storage;
 
 namespace RhinoCodePlatform.Projects
 {
@@ -31,12 +32,47 @@ namespace RhinoCodePlatform.Projects
       set => base.LanguageSpec = value;
     }
 
+    /// <summary>
+    /// True for a build copy: it carries the script's text, and a built plug-in runs that text.
+    /// </summary>
+    protected bool m_packed;
+
     public override ProjectCode Clone() => (ProjectCode)MemberwiseClone();
+
+    public override Code CreateCode()
+    {
+      if (!m_packed)
+        return base.CreateCode();
+
+      if (!RhinoCode.Languages.TryResolveLanguage(LanguageSpec, out var language))
+        throw new LanguageMissingException(this);
+      var code = language.CreateCode(Id, Text);
+      code.StorageTitlePrevails = false;
+      code.Title = Title;
+      return code;
+    }
 
     public override void Relink(Uri uri)
     {
       Uri = uri ?? throw new ArgumentNullException(nameof(uri));
       m_read = false;
+    }
+
+    public override void Read(IReader reader)
+    {
+      base.Read(reader);
+      if (reader.TryReadString("text", out string text))
+      {
+        Text = StorageCharData.StringFromBase64Chars(text);
+        m_packed = m_read = true;
+      }
+    }
+
+    public override void Write(IWriter writer)
+    {
+      base.Write(writer);
+      if (m_packed)
+        WriteText(writer, "text");
     }
 
     /// <summary>
@@ -47,6 +83,7 @@ namespace RhinoCodePlatform.Projects
       var copy = (T)Clone();
       if (!copy.TryRead())
         throw new ProjectBuildException($"Can not read the script of \"{Title}\" ({Uri})");
+      copy.m_packed = true;
       return copy;
     }
   }

@@ -342,6 +342,17 @@ namespace IOComponents
     }
 
     /// <summary>
+    /// Writes the output named <paramref name="name"/> as the given tree, on its own paths.
+    /// The tree is computed only when the output is present.
+    /// </summary>
+    protected bool TrySetDataTree<T>(IGH_DataAccess DA, string name, Func<Grasshopper.Kernel.Data.GH_Structure<T>> tree) where T : Grasshopper.Kernel.Types.IGH_Goo
+    {
+      int index = Params.IndexOfOutputParam(name);
+      if (index < 0) return false;
+      return DA.SetDataTree(index, tree());
+    }
+
+    /// <summary>
     /// True when the number parameter shows angles in degrees.
     /// </summary>
     static bool UsesDegrees(IGH_Param param) => param is Param_Number number && number.AngleParameter && number.UseDegrees;

@@ -97,6 +97,18 @@ internal static class UnsafeNativeMethods
   /// <summary>Opens (verb "open") or imports (any other verb) a file downloaded for a protocol link, as the typed command would.</summary>
   /// <summary>Tells the host a toolbar takes the focus while a pick waits: nothing is drawn, so nothing to move.</summary>
   internal static void RHC_RhSetToolbarHasFocusInGet() { }
+  // Print to image: no native print list; nothing is printed.
+  internal static IntPtr CRhinoPrintInfoArray_New() { return IntPtr.Zero; }
+  internal static void CRhinoPrintInfoArray_AddItem(IntPtr pPrintInfoArray, IntPtr pConstViewCaptureSettings) { }
+  internal static void CRhinoPrintInfoArray_Delete(IntPtr pPrintInfoArray) { }
+  internal static bool RHC_SendPrintToImage(IntPtr pConstPrintInfoArray) { return false; }
+  internal static void RHC_RhRegisterNamedCallbackProc(string name, IntPtr callback) { }
+  /// <summary>The host's system information: the host and the operating system, then the runtime.</summary>
+  internal static void CRhinoApp_GetSystemInformation(IntPtr pStringHolder)
+  {
+    var text = "Host " + Rhino.RhinoApp.Version + "\n" + "OS: " + Environment.OSVersion + "\n\n" + "Runtime: " + Environment.Version;
+    Rhino.Runtime.InteropWrappers.StringWrapper.SetStringOnPointer(pStringHolder, text);
+  }
   internal static void RHC_RhOpenFileFromProtocolHandler(string verb, string filename)
   {
     if (string.IsNullOrEmpty(filename)) return;

@@ -579,5 +579,55 @@ namespace Tests
         Assert.True(DragStrengthContainer().IsVisible);
       }
     }
+    static object[] GridRows(Control panel)
+    {
+      var grid = ((Container)panel).Children.OfType<GridView>().First();
+      return ((System.Collections.IEnumerable)grid.DataStore).Cast<object>().ToArray();
+    }
+
+    static double RowValue(object row, string name) { return (double)row.GetType().GetProperty(name).GetValue(row); }
+
+    [Fact]
+    public void GlobalEdgeContinuityListsTheBoxEdgesAsCreases()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // As the plug-in registers it at load.
+        var panelId = global::Commands.Commands.GlobalEdgeContinuity.GECPanel.PanelId;
+        if (!Panels.IsPanelRegistered(panelId))
+          Panels.RegisterPanel(null, typeof(global::Commands.Commands.GlobalEdgeContinuity.GECPanel), "Global Edge Continuity", (System.Drawing.Icon)null, "");
+        var id = s.Doc.Objects.AddBrep(Brep.CreateFromBox(new BoundingBox(new Point3d(0, 0, 0), new Point3d(4, 3, 2))));
+        s.Run("GlobalEdgeContinuity " + id + " \"\"");
+        Assert.True(Panels.IsPanelVisible(panelId), s.Text);
+        var rows = GridRows(global::Commands.Commands.GlobalEdgeContinuity.GECPanel.FromDocument(s.Doc.RuntimeSerialNumber));
+        // The box's twelve edges join their faces without a gap, at right angles.
+        Assert.Equal(12, rows.Length);
+        foreach (var row in rows)
+        {
+          Assert.True(RowValue(row, "Dist") < 1e-6);
+          Assert.Equal(90.0, RowValue(row, "Tan"), 3);
+        }
+      }
+    }
+    [Fact]
+    public void ScriptedPatchFillsTheSquareOfFourLines()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var corners = new[] { new Point3d(0, 0, 0), new Point3d(10, 0, 0), new Point3d(10, 10, 0), new Point3d(0, 10, 0) };
+        var ids = Enumerable.Range(0, 4).Select(i => s.Doc.Objects.AddCurve(new LineCurve(corners[i], corners[(i + 1) % 4]))).ToList();
+        // The command picks its constraints through a nested run of itself, which reads the
+        // typed lines as a user types them: the curves and Enter, Enter to end the picking,
+        // Enter to accept the patch.
+        Console.SetIn(new System.IO.StringReader(string.Join(" ", ids) + "\n\n\n\n"));
+        s.Run("-Patch");
+        var patch = s.Doc.Objects.Select(o => o.Geometry).OfType<Brep>().SingleOrDefault();
+        Assert.True(patch != null, s.Text);
+        var box = patch.GetBoundingBox(false);
+        Assert.Equal(0.0, box.Min.X, 3);
+        Assert.Equal(10.0, box.Max.Y, 3);
+        Assert.Equal(0.0, box.Max.Z - box.Min.Z, 3);
+      }
+    }
   }
 }

@@ -447,5 +447,57 @@ namespace Tests
         Assert.False(Selected(grid) || Selected(grid60));
       }
     }
+
+    static string PrintFolder(CommandsTests.Session s)
+    {
+      // PDF pages are written by the PDF export plug-in.
+      if (Rhino.FileIO.FilePdf.Create() == null)
+        s.Registry.LoadAssembly(typeof(ExportPDF.ExportPdfPlugIn).Assembly, s.Output);
+      var doc = s.Doc;
+      var folder = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "print-" + System.Guid.NewGuid().ToString("N"));
+      System.IO.Directory.CreateDirectory(folder);
+      doc.Path = System.IO.Path.Combine(folder, "model.3dm");
+      doc.Name = "model.3dm";
+      doc.Objects.AddLine(new Point3d(0, 0, 0), new Point3d(10, 10, 0));
+      return folder;
+    }
+
+    [Fact]
+    public void ScriptedPrintCallbackWritesThePdfBesideTheModelOnEnter()
+    {
+      using (var s = new CommandsTests.Session())
+      using (var args = new Rhino.Runtime.NamedParametersEventArgs())
+      {
+        var pdf = System.IO.Path.Combine(PrintFolder(s), "model.pdf");
+        // Enter at the Print prompt takes its Go default (the PDF printer), Enter at the file name
+        // its default: beside the model.
+        System.Console.SetIn(new System.IO.StringReader("\n\n"));
+        args.Set("doc", s.Doc.RuntimeSerialNumber);
+        Commands.Commands.PrintDialogCallback.ScriptedPrint(null, args);
+        Assert.True(args.TryGetInt("result", out int result));
+        Assert.True((int)Rhino.Commands.Result.Success == result, s.Text);
+        Assert.Contains("File saved successfully " + pdf, s.Text);
+        Assert.StartsWith("%PDF", System.IO.File.ReadAllText(pdf));
+      }
+    }
+
+    [Fact]
+    public void PrintDialogCallbackFailsWithoutADocumentAndPrintsTheAcceptedDialog()
+    {
+      using (var s = new CommandsTests.Session())
+      using (var args = new Rhino.Runtime.NamedParametersEventArgs())
+      {
+        Commands.Commands.PrintDialogCallback.ShowPrintDialog(null, args);
+        Assert.True(args.TryGetInt("result", out int result));
+        Assert.Equal((int)Rhino.Commands.Result.Failure, result);
+
+        var pdf = System.IO.Path.Combine(PrintFolder(s), "model.pdf");
+        args.Set("doc", s.Doc.RuntimeSerialNumber);
+        Commands.Commands.PrintDialogCallback.ShowPrintDialog(null, args);
+        Assert.True(args.TryGetInt("result", out result));
+        Assert.Equal((int)Rhino.Commands.Result.Success, result);
+        Assert.True(System.IO.File.Exists(pdf));
+      }
+    }
   }
 }

@@ -24,6 +24,9 @@ namespace Tests
     const string ExportBlockDefinition = "{72030d3d-12fc-4f1f-8565-c924781eef67}";
     const string SimpleBitmapTexture = "{A02D6F38-A481-4B01-8626-4AAF0817DD6D}";
     const string QueryModelLayers = "{1778F81A-DBAB-422C-9D84-98A5F6D260FB}";
+    const string BakeContent = "{1FAE4C7A-D84A-4F04-8400-179E13193381}";
+    const string GridTexture = "{a0bd7fd9-b461-48ac-b282-9b93a6eaf35c}";
+    const string QueryModelObjects = "{5120229F-167B-48A3-A8F9-21111D9FE4C0}";
 
     static PointCloud Cloud(params Point3d[] points) => new PointCloud(points);
 
@@ -141,6 +144,65 @@ namespace Tests
     }
 
     static int Input(IGH_Component c, string name) => c.Params.IndexOfInputParam(name);
+
+    [Fact]
+    public void RenderTexturesKeepTheColoursGivenToTheirSlots()
+    {
+      var c = Place(GridTexture);
+      Set(c, Input(c, "Name"), "Tiles");
+      Set(c, Input(c, "Colour 1"), new GH_Colour(System.Drawing.Color.Red));
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning));
+      var slot = (Grasshopper.Rhinoceros.Render.ModelTextureSlot)Values(c, c.Params.IndexOfOutputParam("Colour 1")).Single();
+      Assert.Equal(System.Drawing.Color.Red.ToArgb(), slot.Color.Value.AsSystemColor().ToArgb());
+      // The texture carries the slot on to the next component.
+      var next = Place(GridTexture, c.OnPingDocument());
+      next.Params.Input[Input(next, "Texture")].AddSource(c.Params.Output[0]);
+      c.OnPingDocument().NewSolution(false);
+      var passed = (Grasshopper.Rhinoceros.Render.ModelTextureSlot)Values(next, next.Params.IndexOfOutputParam("Colour 1")).Single();
+      Assert.Equal(System.Drawing.Color.Red.ToArgb(), passed.Color.Value.AsSystemColor().ToArgb());
+    }
+
+    [Fact]
+    public void QueriesListTheObjectsOfTheModel()
+    {
+      var doc = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = doc;
+      doc.Objects.AddCurve(new LineCurve(new Point3d(0, 0, 0), new Point3d(1, 0, 0)), new Rhino.DocObjects.ObjectAttributes { Name = "A" });
+      doc.Objects.AddCurve(new LineCurve(new Point3d(0, 0, 0), new Point3d(2, 0, 0)), new Rhino.DocObjects.ObjectAttributes { Name = "B" });
+      var query = Place(QueryModelObjects);
+      query.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Messages(query, GH_RuntimeMessageLevel.Error) + Messages(query, GH_RuntimeMessageLevel.Warning));
+      var objects = query.Params.Output[query.Params.IndexOfOutputParam("Objects")].VolatileData;
+      var names = objects.AllData(true).Cast<Grasshopper.Rhinoceros.Model.ModelObject>().Select(x => x.Name.ToString()).OrderBy(x => x).ToArray();
+      Assert.Equal(new[] { "A", "B" }, names);
+      // One branch, at the item the component wrote in its first iteration.
+      Assert.Equal(new Grasshopper.Kernel.Data.GH_Path(0, 0), objects.Paths.Single());
+    }
+
+    [Fact]
+    public void BakeAddsASolvedCurveToTheModelWithItsAttributes()
+    {
+      var doc = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = doc;
+      var obj = Place(ModelObject);
+      Set(obj, 1, new GH_Curve(new LineCurve(new Point3d(0, 0, 0), new Point3d(4, 0, 0))));
+      Set(obj, 2, "Beam");
+      var bake = Place(BakeContent, obj.OnPingDocument());
+      bake.Params.Input[0].AddSource(obj.Params.Output[0]);
+      // The Bake input is added from the component's menu (without it, its button bakes).
+      var zui = (IGH_VariableParameterComponent)bake;
+      bake.Params.RegisterInputParam(zui.CreateParameter(GH_ParameterSide.Input, 1), 1);
+      Set(bake, Input(bake, "Bake"), true);
+      obj.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Messages(bake, GH_RuntimeMessageLevel.Error) + Messages(bake, GH_RuntimeMessageLevel.Warning));
+      var baked = doc.Objects.Single();
+      Assert.Equal("Beam", baked.Attributes.Name);
+      Assert.Equal(4.0, ((Curve)baked.Geometry).GetLength(), 12);
+      // The output is the content as it now stands in the model.
+      var content = (Grasshopper.Rhinoceros.Model.ModelObject)bake.Params.Output[0].VolatileData.AllData(true).Single();
+      Assert.Equal(baked.Id, content.Id);
+    }
 
     /// <summary>A block definition of the mesh, wired into the export component writing the file.</summary>
     static IGH_Component Export(Mesh mesh, string path, bool overwrite)

@@ -22,6 +22,10 @@ namespace Tests
     [Fact]
     public void ScriptProjectBuildsIntoPlugin()
     {
+      // The host starts its Eto platform and loads the script runtime's plug-in at its start: its
+      // project server runs the built commands.
+      EtoPlatform.Start();
+      new Host.CommandRegistry().LoadAssembly(typeof(Rhino3DPlugIn).Assembly, TextWriter.Null);
       var dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-project-" + Guid.NewGuid().ToString("N"))).FullName;
       File.WriteAllText(Path.Combine(dir, "AddPoint.cs"), "// #! csharp\nRhino.RhinoDoc.ActiveDoc.Objects.AddPoint(1, 2, 3);\n");
       var target = Rhino3DProject.CreateBuildTarget(8);
@@ -39,6 +43,8 @@ namespace Tests
 
       string buildPath = Path.Combine(dir, "build", target.Slug);
       Assert.True(File.Exists(Path.Combine(buildPath, "points-" + project.Identity.Version + "-" + target.Slug + ".yak")));
+      // The plug-in carries its scripts: it runs without the project's files.
+      File.Delete(Path.Combine(dir, "AddPoint.cs"));
       var registry = new Host.CommandRegistry();
       registry.LoadAssembly(Assembly.LoadFrom(Path.Combine(buildPath, "Points.rhp")), TextWriter.Null);
       int count = Rhino.RhinoDoc.ActiveDoc.Objects.Count;
@@ -114,6 +120,33 @@ namespace Tests
       Assert.Equal(count + 1, Rhino.RhinoDoc.ActiveDoc.Objects.Count);
       // A script that does not compile is reported on its component.
       Assert.NotEmpty(built[1].RuntimeMessages(GH_RuntimeMessageLevel.Error));
+    }
+      [Fact]
+    public void BuiltComponentTakesTheInputsAndOutputsItsScriptDeclares()
+    {
+      new Host.CommandRegistry().LoadAssembly(typeof(Rhino3DPlugIn).Assembly, TextWriter.Null);
+      var dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-project-" + Guid.NewGuid().ToString("N"))).FullName;
+      var components = Directory.CreateDirectory(Path.Combine(dir, "Maths")).FullName;
+      File.WriteAllText(Path.Combine(components, "Double.cs"), "// #! csharp\n// input: a\n// output: c\nc = a * 2;\n");
+      var project = NewProject(dir, "MathTools");
+      project.Add(new Rhino3DComponentSource(new Uri(components + "/")));
+      project.Package(project.Host, project.Settings.PackageBuild, new Progress<ProgressReport>());
+
+      var assembly = Assembly.LoadFrom(Path.Combine(dir, "build", project.Settings.PackageBuild.Slug, "MathTools.gha"));
+      var component = (GH_Component)Activator.CreateInstance(assembly.GetTypes().Single(t => typeof(ProjectComponent).IsAssignableFrom(t)));
+      Assert.Equal("a", Assert.Single(component.Params.Input).Name);
+      Assert.Equal("c", Assert.Single(component.Params.Output).Name);
+
+      var document = new GH_Document { Enabled = true };
+      var number = new Grasshopper.Kernel.Parameters.Param_Number();
+      number.SetPersistentData(21.0);
+      document.AddObject(number, false);
+      document.AddObject(component, false);
+      component.Params.Input[0].AddSource(number);
+      document.NewSolution(false);
+
+      Assert.Empty(component.RuntimeMessages(GH_RuntimeMessageLevel.Error));
+      Assert.Equal(42.0, Convert.ToDouble(component.Params.Output[0].VolatileData.AllData(true).Single().ScriptVariable()));
     }
   }
 }

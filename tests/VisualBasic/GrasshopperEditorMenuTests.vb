@@ -377,4 +377,86 @@ Public Class GrasshopperEditorMenuTests
       If System.IO.File.Exists(file) Then System.IO.File.Delete(file)
     End Try
   End Sub
+  <Fact>
+  Public Sub SaveCopyWritesTheFileAndKeepsTheDocumentPath()
+    Dim ed As GH_DocumentEditor = Editor()
+    NewChain(ed)
+    Dim doc As GH_Document = Canvas.Document
+    Dim file As String = Path.Combine(Path.GetTempPath(), "copy_" & Guid.NewGuid().ToString("N") & ".gh")
+    Try
+      AnswerFileDialog("Save As Copy…", file)
+      Click(ed, "mnuSaveCopy")
+      Assert.True(System.IO.File.Exists(file))
+      Assert.True(String.IsNullOrEmpty(doc.FilePath), doc.FilePath)
+      Dim io As New GH_DocumentIO()
+      Assert.True(io.Open(file))
+      Assert.Equal(3, io.Document.ObjectCount)
+    Finally
+      If System.IO.File.Exists(file) Then System.IO.File.Delete(file)
+    End Try
+  End Sub
+
+  ''' <summary>Answers the file dialog of that title with the path and its OK (Save/Open) button.</summary>
+  Private Shared Sub AnswerFileDialog(ByVal title As String, ByVal file As String)
+    WhenShown(title,
+      Sub(dlg)
+        ControlOf(Of ComboBox)(dlg, Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
+        DirectCast(dlg.AcceptButton, Button).PerformClick()
+      End Sub)
+  End Sub
+
+  <Fact>
+  Public Sub SaveAsThenOpenThroughTheFileDialogs()
+    Dim ed As GH_DocumentEditor = Editor()
+    NewChain(ed)
+    Dim doc As GH_Document = Canvas.Document
+    doc.Modified()
+    Dim file As String = Path.Combine(Path.GetTempPath(), "saveas_" & Guid.NewGuid().ToString("N") & ".gh")
+    Try
+      AnswerFileDialog("Save As…", file)
+      Click(ed, "mnuSaveDocumentAs")
+      Assert.Equal(file, doc.FilePath)
+      Assert.False(doc.IsModified)
+      Click(ed, "mnuNewDocument")
+      AnswerFileDialog("Open…", file)
+      Click(ed, "mnuOpenDocument")
+      Assert.Equal(file, Canvas.Document.FilePath)
+      Assert.Equal({"numa", "numb", "numc"}, Canvas.Document.Objects.Select(Function(o) o.NickName).ToArray())
+    Finally
+      If System.IO.File.Exists(file) Then System.IO.File.Delete(file)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub DocumentPropertiesDialogWritesItsFieldsBack()
+    Dim ed As GH_DocumentEditor = Editor()
+    NewChain(ed)
+    Dim props As GH_DocumentProperties = Canvas.Document.Properties
+    WhenShown("Properties for " & props.ProjectFileName,
+      Sub(dlg)
+        ControlOf(Of TextBox)(dlg, Function(t) t.Name = "txtCopyright").Text = "(c) test"
+        ControlOf(Of Button)(dlg, Function(b) b.Name = "btnOK").PerformClick()
+      End Sub)
+    Click(ed, "mnuDocumentProperties")
+    Assert.Equal("(c) test", props.CopyRight)
+  End Sub
+
+  <Fact>
+  Public Sub DefaultMaterialsPageFollowsTheDocumentPreviewColours()
+    Dim ed As GH_DocumentEditor = Editor()
+    NewChain(ed)
+    Dim doc As GH_Document = Canvas.Document
+    Click(ed, "mnuPreferences")
+    Dim preferences As GH_SettingsGUI = Application.OpenForms.OfType(Of GH_SettingsGUI)().Single()
+    Try
+      Assert.True(preferences.ShowPage("Default Materials"))
+      Application.DoEvents()
+      Dim normal As GH_MaterialPreviewControl = ControlOf(Of GH_MaterialPreviewControl)(preferences, Function(c) c.Name = "NormalPreview")
+      Assert.Equal(doc.PreviewColour.ToArgb(), normal.Colour.ToArgb())
+      doc.PreviewColour = Color.FromArgb(255, 10, 200, 30)
+      Assert.Equal(doc.PreviewColour.ToArgb(), normal.Colour.ToArgb())
+    Finally
+      preferences.Close()
+    End Try
+  End Sub
 End Class

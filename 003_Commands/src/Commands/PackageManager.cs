@@ -15,7 +15,7 @@ namespace Commands.Commands
   /// packages installed from a file (dropped or opened), the update check after start and the
   /// clean-up of superseded package versions.
   /// </summary>
-  static class PackageManager
+  static partial class PackageManager
   {
     /// <summary>The package manager's settings (Options\PackageManager); null before anything was stored there.</summary>
     static PersistentSettings Settings

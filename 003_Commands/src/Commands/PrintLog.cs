@@ -623,7 +623,7 @@ namespace Commands.Commands
       Text = text,
       ReadOnly = true,
       Wrap = false,
-      Font = Fonts.Monospace(SystemFonts.Default().Size),
+      Font = Eto.Drawing.Fonts.Monospace(SystemFonts.Default().Size),
     };
   }
 }

@@ -7,6 +7,7 @@ Namespace Grasshopper.GUI
 Partial Public Class GH_NumberSliderPopup
 
   Private m_changed As Boolean
+  Private m_owner As GH_NumberSlider
   Private cache_lower As Decimal
   Private cache_upper As Decimal
   Private cache_value As Decimal

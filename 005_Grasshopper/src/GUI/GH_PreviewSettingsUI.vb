@@ -29,7 +29,7 @@ Namespace Grasshopper.GUI
 
     Public Function SettingsUI() As System.Windows.Forms.Control Implements IGH_SettingFrontend.SettingsUI
       ' A new control is built on every call; this class keeps no instance of its own.
-      Return New GH_PreviewColourSettingsFrontEnd
+      Return New GH_DocumentPreviewColourSettingsFrontEnd
     End Function
 
 #End Region

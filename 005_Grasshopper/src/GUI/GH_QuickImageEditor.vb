@@ -1333,7 +1333,7 @@ Partial Public Class GH_QuickImageEditor
     If (ShowVersion) Then
       Dim txt As String = Versioning.VersionString
       Dim fnt As Font = Grasshopper.Kernel.GH_FontServer.Large
-      Dim siz As Size = Kernel.GH_FontServer.MeasureString(txt, fnt)
+      Dim siz As Size = Kernel.GH_Convert.ToSize(Kernel.GH_FontServer.MeasureString(txt, fnt))
       Dim rec2 As New Rectangle(0, 0, siz.Width + 10, siz.Height + 10)
 
       Dim b2 As New Bitmap(rec2.Width, rec2.Height, Imaging.PixelFormat.Format32bppArgb)

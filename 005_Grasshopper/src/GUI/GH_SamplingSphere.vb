@@ -170,7 +170,7 @@ Namespace Grasshopper.GUI
 					Dim col As Color
 					texture.Sample(u, v, col)
 
-					mem.Colour(i, j, col)
+					mem.Colour(i, j) = col
 				Next
 			Next
 

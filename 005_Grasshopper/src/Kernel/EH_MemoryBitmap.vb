@@ -129,9 +129,28 @@ Namespace Grasshopper.Kernel
       End Get
     End Property
 
-    Public ReadOnly Property Colour(ByVal x As Integer, ByVal y As Integer) As System.Drawing.Color
+    Public Property Colour(ByVal x As Integer, ByVal y As Integer) As System.Drawing.Color
       Get
         Return Color.FromArgb(A(x, y), R(x, y), G(x, y), B(x, y))
+      End Get
+      Set(ByVal value As System.Drawing.Color)
+        Dim i As Integer = m_data.Stride * y + 4 * x
+        Marshal.WriteByte(m_data.Scan0, i + 3, value.A)
+        Marshal.WriteByte(m_data.Scan0, i + 2, value.R)
+        Marshal.WriteByte(m_data.Scan0, i + 1, value.G)
+        Marshal.WriteByte(m_data.Scan0, i + 0, value.B)
+      End Set
+    End Property
+
+    Public ReadOnly Property Width As Integer
+      Get
+        Return m_W
+      End Get
+    End Property
+
+    Public ReadOnly Property Height As Integer
+      Get
+        Return m_H
       End Get
     End Property
 
@@ -403,6 +422,34 @@ Namespace Grasshopper.Kernel
                  End Function)
     End Sub
 
+    ''' <summary>Moves every pixel towards its brightness as grey by the factor (0 keeps the colours, 1 is full grey).</summary>
+    Public Sub Filter_GreyScale(ByVal factor As Double)
+      MapColours(Function(c)
+                   Dim v As Double = 255 * c.GetBrightness()
+                   Return Color.FromArgb(Mix(c.R, v, factor), Mix(c.G, v, factor), Mix(c.B, v, factor))
+                 End Function)
+    End Sub
+
+    ''' <summary>Scales the given channels of every pixel about the middle value 128 (factors below 1 lower the contrast).</summary>
+    Public Sub Filter_Contrast(ByVal channels As GH_BitmapChannel, ByVal factor As Double)
+      Dim offsets = ChannelOffsets(channels)
+      Dim bytes = ReadPixels()
+      For y As Integer = 0 To m_H - 1
+        For x As Integer = 0 To m_W - 1
+          Dim i As Integer = m_data.Stride * y + 4 * x
+          For Each offset As Integer In offsets
+            bytes(i + offset) = Mix(128, bytes(i + offset), factor)
+          Next
+        Next
+      Next
+      WritePixels(bytes)
+    End Sub
+
+    ''' <summary>a + t·(b − a), rounded and clipped to a byte.</summary>
+    Private Shared Function Mix(ByVal a As Double, ByVal b As Double, ByVal t As Double) As Byte
+      Return CByte(Math.Max(0.0, Math.Min(255.0, Math.Round(a + t * (b - a)))))
+    End Function
+
     ''' <summary>Shows the saturation of every pixel as grey.</summary>
     Public Sub Filter_SatScale()
       MapColours(Function(c)
@@ -507,6 +554,39 @@ Namespace Grasshopper.Kernel
         Blur_Vertical()
       Next
 
+    End Sub
+
+    ''' <summary>The given number of rounds of the plain average of every pixel with its four neighbours.</summary>
+    Public Sub Filter_Blur(ByVal iterations As Int32)
+      Filter_Blur(iterations, 1, 1)
+    End Sub
+
+    ''' <summary>
+    ''' Each round averages every pixel with its four neighbours, the pixel itself weighing
+    ''' centreWeight and each neighbour sideWeight (6 and 1 blur lightly, 1 and 1 strongly). Pixels
+    ''' at the edges average the neighbours they have. All four channels are blurred.
+    ''' </summary>
+    Public Sub Filter_Blur(ByVal iterations As Int32, ByVal centreWeight As Int32, ByVal sideWeight As Int32)
+      Dim stride As Integer = m_data.Stride
+      For n As Integer = 1 To iterations
+        Dim bytes = ReadPixels()
+        Dim result = DirectCast(bytes.Clone(), Byte())
+        For y As Integer = 0 To m_H - 1
+          For x As Integer = 0 To m_W - 1
+            Dim i As Integer = stride * y + 4 * x
+            For c As Integer = 0 To 3
+              Dim sum As Double = centreWeight * bytes(i + c)
+              Dim weight As Double = centreWeight
+              If x > 0 Then sum += sideWeight * bytes(i + c - 4) : weight += sideWeight
+              If x < m_W - 1 Then sum += sideWeight * bytes(i + c + 4) : weight += sideWeight
+              If y > 0 Then sum += sideWeight * bytes(i + c - stride) : weight += sideWeight
+              If y < m_H - 1 Then sum += sideWeight * bytes(i + c + stride) : weight += sideWeight
+              If weight > 0 Then result(i + c) = CByte(Math.Max(0.0, Math.Min(255.0, Math.Round(sum / weight))))
+            Next
+          Next
+        Next
+        WritePixels(result)
+      Next
     End Sub
 
     Private Sub Blur_Horizontal()

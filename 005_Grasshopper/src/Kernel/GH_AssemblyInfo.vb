@@ -127,6 +127,24 @@ Namespace Grasshopper.Kernel
         Return GH_LibraryLicense.unset
       End Get
     End Property
+    ''' <summary>The licence as the library info dialog shows it.</summary>
+    Public Shared Function LicenseToString(ByVal license As GH_LibraryLicense) As String
+      Select Case license
+        Case GH_LibraryLicense.expired : Return "Expired license"
+        Case GH_LibraryLicense.alpha : Return "Alpha release"
+        Case GH_LibraryLicense.beta : Return "Beta release"
+        Case GH_LibraryLicense.free : Return "Free license"
+        Case GH_LibraryLicense.opensource : Return "Open source license"
+        Case GH_LibraryLicense.trial : Return "Trial license"
+        Case GH_LibraryLicense.commercial : Return "Commercial license"
+        Case GH_LibraryLicense.educational : Return "Educational license"
+        Case GH_LibraryLicense.developer : Return "Developer license"
+        Case GH_LibraryLicense.reseller : Return "Reseller license"
+        Case GH_LibraryLicense.other : Return "Other license"
+        Case GH_LibraryLicense.wip : Return "Work in progress"
+        Case Else : Return "No license data available"
+      End Select
+    End Function
 
     Public Overridable ReadOnly Property AuthorName As String
       Get

@@ -561,6 +561,7 @@ Namespace Grasshopper.Kernel
                     Exit Sub
             End Select
             Phase = GH_SolutionPhase.Computing
+            m_runCount = 0
             Dim previousSolver As GH_Component = SolvingComponent.Current
             SolvingComponent.Current = Me
             Try
@@ -571,7 +572,7 @@ Namespace Grasshopper.Kernel
             ' With no inputs, SolveInstance runs exactly once, with no ResetAssignments or
             ' EnsureAssignments around it.
             If Params.Input.Count = 0 Then
-                SolveInstance(iterator)
+                RunSolveInstance(iterator)
                 AfterSolveInstance()
                 Phase = GH_SolutionPhase.Computed
                 Exit Sub
@@ -635,7 +636,7 @@ Namespace Grasshopper.Kernel
 #Region "New Version"
         Private Sub Solution_Compute_TreeOnlyAccess(ByVal nIterator As GH_StructureIterator)
             nIterator.ResetAssignments()
-            SolveInstance(nIterator)
+            RunSolveInstance(nIterator)
             nIterator.EnsureAssignments()
         End Sub
         ''' <summary>
@@ -648,7 +649,7 @@ Namespace Grasshopper.Kernel
                 nIterator.ResetAssignments()
 
                 'derived class instance solve
-                SolveInstance(nIterator)
+                RunSolveInstance(nIterator)
                 nIterator.EnsureAssignments()
 
                 'increment branches - we can check Returned since if it's true
@@ -670,7 +671,7 @@ Namespace Grasshopper.Kernel
                 nIterator.ResetAssignments()
 
                 'derived class instance solve
-                SolveInstance(nIterator)
+                RunSolveInstance(nIterator)
                 nIterator.EnsureAssignments()
 
                 'increment items
@@ -700,6 +701,20 @@ Namespace Grasshopper.Kernel
         ''' tries to evaluate this GH_IndexList at as high a dimension as possible.
         ''' </param>
         Protected MustOverride Sub SolveInstance(ByVal DA As IGH_DataAccess)
+
+        Private m_runCount As Integer
+        ''' <summary>
+        ''' Number of SolveInstance calls in the current solution, the running one included.
+        ''' </summary>
+        Public ReadOnly Property RunCount As Integer
+            Get
+                Return m_runCount
+            End Get
+        End Property
+        Private Sub RunSolveInstance(ByVal DA As IGH_DataAccess)
+            m_runCount += 1
+            SolveInstance(DA)
+        End Sub
         ''' <summary>
         ''' Runs once per solution before the first SolveInstance call.
         ''' </summary>
@@ -2130,8 +2145,7 @@ Namespace Grasshopper.Kernel
             End Sub
 
             ''' <summary>Calculates target path for output parameter.</summary>
-            Public ReadOnly Property ParameterTargetPath(ByVal Param_Index As Integer) As Grasshopper.Kernel.Data.GH_Path Implements IGH_DataAccess.ParameterTargetPath
-                Get
+            Public Function ParameterTargetPath(ByVal Param_Index As Integer) As Grasshopper.Kernel.Data.GH_Path Implements IGH_DataAccess.ParameterTargetPath
                     ' Gives the path SetData would use at the current item index. That is the
                     ' branch path itself, or that path with the item index appended once the
                     ' output is extruded: path {0;2} at item 4 gives {0;2} or {0;2;4}.
@@ -2148,8 +2162,12 @@ Namespace Grasshopper.Kernel
 
                     Return basePath.AppendElement(i)
 
-                End Get
-            End Property
+            End Function
+
+            ''' <summary>Item index SetData would use for output parameter Param_Index.</summary>
+            Public Function ParameterTargetIndex(ByVal Param_Index As Integer) As Integer Implements IGH_DataAccess.ParameterTargetIndex
+                Return m_stream.index
+            End Function
 
 #Region "SetData(.."
             Public Function SetData(ByVal Param_Name As String, ByVal Data As Object) As Boolean Implements IGH_DataAccess.SetData

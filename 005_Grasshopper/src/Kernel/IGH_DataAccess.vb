@@ -16,7 +16,9 @@ Namespace Grasshopper.Kernel
     Sub DisableGapLogic()
     Sub DisableGapLogic(ByVal index As Integer)
     '''<summary>Path that output index writes to in this iteration.</summary>
-    ReadOnly Property ParameterTargetPath(ByVal index As Integer) As GH_Path
+    Function ParameterTargetPath(ByVal index As Integer) As GH_Path
+    '''<summary>Item index that output index writes to in this iteration.</summary>
+    Function ParameterTargetIndex(ByVal index As Integer) As Integer
 
     Function GetData(Of T)(ByVal name As String, ByRef destination As T) As Boolean
     Function GetData(Of T)(ByVal index As Integer, ByRef destination As T) As Boolean

@@ -46,7 +46,7 @@ Namespace Grasshopper.Rhinoceros
 
     ReadOnly Property ContentEnabler As ModelContentEnabler
     Sub GetReferences(references As ISet(Of ModelContentId))
-    Function PushContent(context As PushContentContext, ByRef contentId As String) As Boolean
+    Function PushContent(context As PushContentContext, <System.Runtime.InteropServices.Out> ByRef contentId As String) As Boolean
 
   End Interface
 

@@ -9,6 +9,7 @@ Namespace Grasshopper.Rhinoceros
     Public Function PullReference(modelContent As IGH_ModelContent, document As RhinoDoc) As Boolean
       Return modelContent.ContentEnabler.PullReference(modelContent, document)
     End Function
+    <System.Runtime.CompilerServices.Extension>
     Public Function PullContent(modelContent As IGH_ModelContent, id As ModelContentId) As IGH_ModelContent
       Return modelContent.ContentEnabler.PullContent(id)
     End Function

@@ -892,6 +892,9 @@ Namespace Grasshopper.Rhinoceros
     Friend Shared Function SynchronizedScope(synchronized As Boolean) As IDisposable
       Return New SynchronizationScope(synchronized)
     End Function
+    Friend Shared Function EnableSynchronisedContent(synchronized As Boolean) As IDisposable
+      Return SynchronizedScope(synchronized)
+    End Function
 
     ''' <summary>
     ''' Gives a headless document its own manifest for the lifetime of the returned scope, with

@@ -64,6 +64,13 @@ Namespace Grasshopper.Rhinoceros
             Return info.Id = Me.Id(content)
         End Function
 
+        ''' <summary>Name of the user-data entry that holds the tracking key.</summary>
+        Public Shared ReadOnly Property TrackingKeyField As String
+            Get
+                Return TrackInfo.Key
+            End Get
+        End Property
+
         Public Function IsContentTracked(content As Object, key As String) As Boolean
             Dim info As New TrackInfo()
             If Not Me.TryGetTrackInfo(content, info) Then Return False

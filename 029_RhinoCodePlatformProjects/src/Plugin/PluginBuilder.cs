@@ -13,8 +13,8 @@ using RhinoCodePlatform.Projects.Exceptions;
 namespace RhinoCodePlatform.Projects.Plugin
 {
   /// <summary>
-  /// Builds the host plug-in (*.rhp) of a project: one command a command script, each running the
-  /// script packed in it.
+  /// Builds the host plug-in (*.rhp) of a project: one command a command script; each command
+  /// carries the project, whose server runs the command's script.
   /// </summary>
   public class PluginBuilder
   {
@@ -48,6 +48,7 @@ namespace RhinoCodePlatform.Projects.Plugin
     protected virtual string CreateSource(IEnumerable<Rhino3DCommand> commands)
     {
       var identity = m_buildInfo.Project.Identity;
+      string projectData = Rhino3DProject.Serialize(m_buildInfo.Project.CreateRhinoProject());
       string ns = m_buildInfo.Name + "Plugin";
       var source = new StringBuilder();
       source.AppendLine($"[assembly: System.Reflection.AssemblyTitle({Literal(identity.Name)})]");
@@ -64,7 +65,8 @@ namespace RhinoCodePlatform.Projects.Plugin
       {
         source.AppendLine($"  public sealed class Command{index++} : RhinoCodePlatform.Projects.Plugin.ProjectCommand");
         source.AppendLine("  {");
-        source.AppendLine($"    public Command{index - 1}() : base({Literal(command.CommandName)}, {Literal(command.Text)}) {{ }}");
+        source.AppendLine($"    public Command{index - 1}() : base({Literal(command.CommandName)}, new System.Guid({Literal(m_buildInfo.PluginId.ToString())}), {Literal(projectData)},");
+        source.AppendLine($"      new System.Guid({Literal(command.Id.ToString())})) {{ }}");
         source.AppendLine("  }");
       }
       source.AppendLine("}");

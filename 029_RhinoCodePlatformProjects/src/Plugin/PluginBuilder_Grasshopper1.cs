@@ -40,6 +40,10 @@ namespace RhinoCodePlatform.Projects.Plugin
       // The script of a component uses the host's and the node editor's API.
       code.References.Add(CompileReference.FromPath(typeof(Rhino.RhinoDoc).Assembly.Location));
       code.References.Add(CompileReference.FromPath(typeof(Grasshopper.Kernel.GH_Component).Assembly.Location));
+      // The parameters the script declares become the code's, and so the component's.
+      var specs = new ScriptParamSpecifier().Specify(code);
+      code.Inputs.Add(specs.InputSpecs.Select(p => p.Name));
+      code.Outputs.Add(specs.OutputSpecs.Select(p => p.Name));
       return new Grasshopper1Script(code);
     }
 

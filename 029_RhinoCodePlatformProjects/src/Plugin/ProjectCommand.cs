@@ -1,47 +1,61 @@
 using System;
+using System.Linq;
 using Rhino;
 using Rhino.Commands;
 using Result = Rhino.Commands.Result;
 using Rhino.Runtime.Code;
-using Rhino.Runtime.Code.Execution;
+using Rhino.Runtime.Code.Platform;
 
 namespace RhinoCodePlatform.Projects.Plugin
 {
   /// <summary>
-  /// A command of a built plug-in: it runs the script the project packed for it.
+  /// A command of a built plug-in: the host's project server reads the project the command
+  /// carries and runs the command's script.
   /// </summary>
   public abstract class ProjectCommand : Command
   {
     readonly string m_name;
-    readonly string m_scriptText;
-    Code m_code;
+    readonly Guid m_projectId;
+    readonly string m_projectData;
+    readonly Guid m_commandId;
+    Rhino3DProject m_project;
 
-    protected ProjectCommand(string name, string scriptText)
+    protected ProjectCommand(string name, Guid projectId, string projectData, Guid commandId)
     {
       m_name = name;
-      m_scriptText = scriptText;
+      m_projectId = projectId;
+      m_projectData = projectData;
+      m_commandId = commandId;
     }
 
     public override string EnglishName => m_name;
 
     protected override Result RunCommand(RhinoDoc doc, RunMode mode)
     {
-      try
+      var server = RhinoCode.ProjectServers.OfType<BaseRhino3DProjectServer>().FirstOrDefault();
+      if (server is null)
       {
-        if (m_code is null)
-        {
-          m_code = RhinoCode.CreateCode(m_scriptText);
-          // The script of a host command uses the host's API.
-          m_code.References.Add(CompileReference.FromPath(typeof(RhinoDoc).Assembly.Location));
-        }
-        m_code.Run(new RunContext(m_name));
-        return Result.Success;
-      }
-      catch (ExecuteException error)
-      {
-        RhinoApp.WriteLine(error.ToString());
+        RhinoApp.WriteLine($"Command \"{m_name}\" can not run: no project server is registered");
         return Result.Failure;
       }
+
+      if (m_project is null)
+      {
+        var load = new InvokeContext();
+        load.Inputs["projectAssembly"] = GetType().Assembly;
+        load.Inputs["projectId"] = m_projectId;
+        load.Inputs["projectData"] = m_projectData;
+        if (!server.TryInvoke("plugins/v1/deserialize", load) || !load.Outputs.TryGet("project", out m_project))
+          return Result.Failure;
+      }
+
+      var context = new InvokeContext();
+      context.Inputs["command"] = this;
+      context.Inputs["project"] = m_project;
+      context.Inputs["projectId"] = m_commandId;
+      context.Inputs["doc"] = doc;
+      context.Inputs["runMode"] = mode;
+      return server.TryInvoke("plugins/v1/run", context) ? Result.Success : Result.Failure;
     }
   }
 }

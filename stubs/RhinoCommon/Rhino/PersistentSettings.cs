@@ -40,6 +40,8 @@ namespace Rhino
     public bool DeleteChild(string key) { return m_children.Remove(key); }
     public ICollection<string> ChildKeys => m_children.Keys;
     public ICollection<string> Keys => m_values.Keys;
+    /// <summary>The values by key, to read or remove directly.</summary>
+    public IDictionary<string, object> Settings => m_values;
     public bool ContainsKey(string key) { return m_values.ContainsKey(key); }
     public void DeleteItem(string key) { m_values.Remove(key); }
     public void ClearChangedFlag() { }

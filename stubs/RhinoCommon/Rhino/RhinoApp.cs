@@ -18,6 +18,8 @@ namespace Rhino
 
     /// <summary>Whether the user allows the host to use the internet (the options setting; allowed by default).</summary>
     public static bool IsInternetAccessAllowed { get; set; } = true;
+    /// <summary>True when the signed-in account is one of the maker's own staff; no account signs in here.</summary>
+    public static bool IsLoggedInAsTelteRaUser => false;
     /// <summary>The host's version.</summary>
     public static Version Version => typeof(RhinoApp).Assembly.GetName().Version;
     public static int ExeVersion => Version.Major;
@@ -87,6 +89,7 @@ namespace Rhino
     /// <summary>Runs one command by name through the host: Success when it ran, else Failure.</summary>
     public static Commands.Result ExecuteCommand(RhinoDoc document, string commandName) { return RunScript(commandName, false) ? Commands.Result.Success : Commands.Result.Failure; }
     public static bool RunScript(string script, string mruDisplayString, bool echo) { return RunScript(script, echo); }
+    public static bool RunScript(uint documentSerialNumber, string script, string mruDisplayString, bool echo) { return RunScript(script, echo); }
 
     /// <summary>Asks the licence service to refresh the licence: the service stand-in refuses.</summary>
     public static bool RefreshRhinoLicense()

@@ -174,7 +174,16 @@ namespace Rhino
         System.Linq.Enumerable.Distinct(System.Linq.Enumerable.Where(System.Linq.Enumerable.Select(RenderTextures, t => t.Filename), f => !string.IsNullOrEmpty(f)), System.StringComparer.OrdinalIgnoreCase),
         f => !onlyMissing || string.IsNullOrEmpty(Render.Utilities.FindFile(this, f))));
     }
-    public LengthUnit ModelUnits => ModelUnitSystem == UnitSystem.CustomUnits ? LengthUnit.FromCustomUnitSystem(m_custom_unit_names[0], m_custom_meters[0], UnitSystem.Meters) : LengthUnit.FromKnownUnitSystem(ModelUnitSystem);
+    /// <summary>The model's unit; setting it changes the unit only (objects keep their coordinates).</summary>
+    public LengthUnit ModelUnits
+    {
+      get { return ModelUnitSystem == UnitSystem.CustomUnits ? LengthUnit.FromCustomUnitSystem(m_custom_unit_names[0], m_custom_meters[0], UnitSystem.Meters) : LengthUnit.FromKnownUnitSystem(ModelUnitSystem); }
+      set
+      {
+        if (value.UnitSystem == UnitSystem.CustomUnits) { m_custom_unit_names[0] = value.Name; m_custom_meters[0] = value.MetersPerUnit; }
+        ModelUnitSystem = value.UnitSystem;
+      }
+    }
     public string GetUnitSystemName(bool modelUnits, bool capitalize, bool singular, bool abbreviate)
     {
       var u = modelUnits ? ModelUnitSystem : PageUnitSystem;
@@ -310,6 +319,9 @@ namespace Rhino
     public static event System.EventHandler<DocumentEventArgs> ActiveDocumentChanged;
     public static event System.EventHandler<DocumentEventArgs> NewDocument;
     public static event System.EventHandler<DocumentEventArgs> CloseDocument;
+    /// <summary>Raised while a file is read, for the document data of a plug-in that no loaded plug-in reads.</summary>
+    public static event System.EventHandler<UnknownPlugInDataEventArgs> UnknownPlugInData;
+    internal void RaiseUnknownPlugInData(System.Guid plugInId) { UnknownPlugInData?.Invoke(this, new UnknownPlugInDataEventArgs(this, plugInId)); }
     internal void RaiseDocumentPropertiesChanged() { DocumentPropertiesChanged?.Invoke(this, new DocumentEventArgs(this)); }
     /// <summary>The documents created so far.</summary>
     public static RhinoDoc[] OpenDocuments() { return s_docs.ToArray(); }

@@ -18,6 +18,31 @@ namespace Rhino
     public static bool IsValidSingle(float x) { return x != UnsetSingle && !float.IsInfinity(x) && !float.IsNaN(x); }
     public static double ToRadians(double degrees) { return degrees * Math.PI / 180.0; }
     public static double ToDegrees(double radians) { return radians * 180.0 / Math.PI; }
+    /// <summary>
+    /// The curvature vector of the curve where the plane through the point (with the given normal)
+    /// cuts the surface, from the partial derivatives Su, Sv, Suu, Suv, Svv; false where the plane
+    /// holds the surface normal's perpendicular or the surface has no normal.
+    /// </summary>
+    public static bool EvaluateSectionalCurvature(Geometry.Vector3d S10, Geometry.Vector3d S01, Geometry.Vector3d S20, Geometry.Vector3d S11, Geometry.Vector3d S02, Geometry.Vector3d planeNormal, out Geometry.Vector3d K)
+    {
+      K = Geometry.Vector3d.Unset;
+      var n = Geometry.Vector3d.CrossProduct(S10, S01);
+      if (!n.Unitize()) return false;
+      var t = Geometry.Vector3d.CrossProduct(n, planeNormal);
+      if (!t.Unitize()) return false;
+      // the tangent t = a S10 + b S01
+      double E = S10 * S10, F = S10 * S01, G = S01 * S01, det = E * G - F * F;
+      if (Math.Abs(det) < 1e-300) return false;
+      double p = t * S10, q = t * S01;
+      double a = (p * G - q * F) / det, b = (q * E - p * F) / det;
+      double kn = (S20 * (a * a) + S11 * (2 * a * b) + S02 * (b * b)) * n;
+      var m = Geometry.Vector3d.CrossProduct(planeNormal, t);
+      if (!m.Unitize()) return false;
+      double cos = m * n;
+      if (Math.Abs(cos) < 1e-12) return false;
+      K = m * (kn / cos);
+      return true;
+    }
     public static bool EpsilonEquals(double x, double y, double epsilon)
     {
       if (double.IsNaN(x) || double.IsNaN(y)) return false;
@@ -178,6 +203,147 @@ namespace Rhino
       }
       errorBound = error;
       return total;
+    }
+      /// <summary>
+    /// Minimizes f over the box of bounds from the start point by a quasi-Newton (BFGS) descent kept
+    /// inside the box, with a backtracking line search. f(context, x, grad) returns the value at x
+    /// and writes the gradient (or any fixed positive multiple of it) into grad; NaN marks a point it
+    /// cannot evaluate. Converged when the value falls to fLimit, when a step moves x by at most
+    /// xWithin with the value changing by at most fWithin, or when the projected gradient is no
+    /// longer than gradWithin.
+    /// </summary>
+    public static double Minimize(Func<object, double[], double[], double> f, object context, Geometry.Interval[] bounds, double[] start,
+      double xWithin, double fWithin, double fLimit, double gradWithin, int maxIterations, out double[] solution, out bool converged)
+    {
+      int n = start.Length;
+      var x = (double[])start.Clone();
+      Clamp(x, bounds);
+      var g = new double[n];
+      double fx = f(context, x, g);
+      converged = false;
+      solution = x;
+      if (double.IsNaN(fx)) return fx;
+      var h = Identity(n);
+      for (int it = 0; it < maxIterations; it++)
+      {
+        if (fx <= fLimit) { converged = true; break; }
+        // Components pushing against an active bound are dropped from the gradient.
+        var free = new bool[n];
+        double glen = 0;
+        for (int i = 0; i < n; i++)
+        {
+          free[i] = true;
+          if (bounds != null && i < bounds.Length)
+          {
+            double lo = Math.Min(bounds[i].T0, bounds[i].T1), hi = Math.Max(bounds[i].T0, bounds[i].T1);
+            if ((x[i] <= lo && g[i] > 0) || (x[i] >= hi && g[i] < 0)) free[i] = false;
+          }
+          if (free[i]) glen += g[i] * g[i];
+        }
+        glen = Math.Sqrt(glen);
+        if (glen <= gradWithin) { converged = true; break; }
+        var d = new double[n];
+        double slope = 0;
+        for (int i = 0; i < n; i++)
+        {
+          if (!free[i]) continue;
+          for (int j = 0; j < n; j++) if (free[j]) d[i] -= h[i, j] * g[j];
+          slope += d[i] * g[i];
+        }
+        if (!(slope < 0))
+        {
+          // Not a descent direction: start over from the plain gradient.
+          h = Identity(n);
+          slope = 0;
+          for (int i = 0; i < n; i++) { d[i] = free[i] ? -g[i] : 0; slope += d[i] * g[i]; }
+        }
+        var xn = new double[n];
+        var gn = new double[n];
+        double fn = double.NaN, step = 1.0;
+        bool moved = false;
+        for (int k = 0; k < 60; k++)
+        {
+          for (int i = 0; i < n; i++) xn[i] = x[i] + step * d[i];
+          Clamp(xn, bounds);
+          fn = f(context, xn, gn);
+          if (!double.IsNaN(fn) && fn <= fx + 1e-4 * step * slope) { moved = true; break; }
+          step *= 0.5;
+        }
+        if (!moved) break;
+        var sv = new double[n];
+        var yv = new double[n];
+        double dx = 0, sy = 0;
+        for (int i = 0; i < n; i++) { sv[i] = xn[i] - x[i]; yv[i] = gn[i] - g[i]; dx = Math.Max(dx, Math.Abs(sv[i])); sy += sv[i] * yv[i]; }
+        if (sy > 1e-300)
+        {
+          // BFGS update of the inverse Hessian estimate.
+          var hy = new double[n];
+          double yhy = 0;
+          for (int i = 0; i < n; i++) { for (int j = 0; j < n; j++) hy[i] += h[i, j] * yv[j]; yhy += yv[i] * hy[i]; }
+          for (int i = 0; i < n; i++)
+            for (int j = 0; j < n; j++)
+              h[i, j] += ((sy + yhy) * sv[i] * sv[j]) / (sy * sy) - (hy[i] * sv[j] + sv[i] * hy[j]) / sy;
+        }
+        double df = Math.Abs(fx - fn);
+        Array.Copy(xn, x, n); Array.Copy(gn, g, n); fx = fn;
+        if (xWithin > 0 && dx <= xWithin && df <= fWithin) { converged = true; break; }
+      }
+      if (!converged && fx <= fLimit) converged = true;
+      solution = x;
+      return fx;
+    }
+    static double[,] Identity(int n)
+    {
+      var m = new double[n, n];
+      for (int i = 0; i < n; i++) m[i, i] = 1;
+      return m;
+    }
+    static void Clamp(double[] x, Geometry.Interval[] bounds)
+    {
+      if (bounds == null) return;
+      for (int i = 0; i < x.Length && i < bounds.Length; i++)
+      {
+        double lo = Math.Min(bounds[i].T0, bounds[i].T1), hi = Math.Max(bounds[i].T0, bounds[i].T1);
+        x[i] = Math.Max(lo, Math.Min(hi, x[i]));
+      }
+    }
+
+    /// <summary>
+    /// The unit surface normal from the first and second partial derivatives. Where the first
+    /// partials are parallel (a singular point), the limit normal is taken from the second
+    /// derivatives along limitDirection (1 or 3: along s; 2 or 4: along t; 0: either).
+    /// </summary>
+    public static bool EvaluateNormal(int limitDirection, Geometry.Vector3d ds, Geometry.Vector3d dt, Geometry.Vector3d dss, Geometry.Vector3d dst, Geometry.Vector3d dtt, out Geometry.Vector3d n)
+    {
+      n = Geometry.Vector3d.CrossProduct(ds, dt);
+      if (n.Unitize()) return true;
+      var a = Geometry.Vector3d.CrossProduct(dss, dt) + Geometry.Vector3d.CrossProduct(ds, dst);
+      var b = Geometry.Vector3d.CrossProduct(dst, dt) + Geometry.Vector3d.CrossProduct(ds, dtt);
+      switch (limitDirection)
+      {
+        case 1: case 3: n = a; break;
+        case 2: case 4: n = b; break;
+        default: n = a.Length >= b.Length ? a : b; break;
+      }
+      return n.Unitize();
+    }
+
+    /// <summary>The partial derivatives of the unit surface normal N = (Ds x Dt) / |Ds x Dt| along s and t.</summary>
+    public static bool EvaluateNormalPartials(Geometry.Vector3d ds, Geometry.Vector3d dt, Geometry.Vector3d dss, Geometry.Vector3d dst, Geometry.Vector3d dtt, out Geometry.Vector3d ns, out Geometry.Vector3d nt)
+    {
+      var m = Geometry.Vector3d.CrossProduct(ds, dt);
+      double len = m.Length;
+      if (!(len > 0))
+      {
+        ns = Geometry.Vector3d.Zero; nt = Geometry.Vector3d.Zero;
+        return false;
+      }
+      var n = m / len;
+      var ms = Geometry.Vector3d.CrossProduct(dss, dt) + Geometry.Vector3d.CrossProduct(ds, dst);
+      var mt = Geometry.Vector3d.CrossProduct(dst, dt) + Geometry.Vector3d.CrossProduct(ds, dtt);
+      ns = (ms - (n * ms) * n) / len;
+      nt = (mt - (n * mt) * n) / len;
+      return true;
     }
   }
 }

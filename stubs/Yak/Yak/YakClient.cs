@@ -53,6 +53,32 @@ namespace Yak
       return list.ToArray();
     }
 
+    /// <summary>
+    /// Downloads the version of the package (its latest when version is null) from the first source that
+    /// has it and installs it, reporting the steps; an ApiException with status 404 when no source has it.
+    /// </summary>
+    public async Task Install(string name, string version, IProgress<string> progress)
+    {
+      if (version == null)
+        foreach (var repository in Repositories)
+        {
+          var package = await repository.GetPackage(name);
+          if (package != null) { version = package.Version; break; }
+        }
+      string file = null;
+      if (version != null)
+      {
+        var folder = Path.Combine(Path.GetTempPath(), "yak", Path.GetRandomFileName());
+        Directory.CreateDirectory(folder);
+        foreach (var repository in Repositories)
+          if ((file = await repository.Download(name, version, folder)) != null) break;
+      }
+      if (file == null) throw new ApiException(404, $"Package '{name}' ({version ?? "latest"}) was not found in any of the package sources");
+      progress?.Report($"Installing {name} ({version})...");
+      Install(file);
+      progress?.Report($"Installed {name} ({version})");
+    }
+
     /// <summary>Unpacks a package file into PackageFolder\name\version and raises PackageInstalled.</summary>
     public void Install(string file)
     {

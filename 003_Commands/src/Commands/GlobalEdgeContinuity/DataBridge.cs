@@ -3,7 +3,6 @@ using Newtonsoft.Json;
 using Rhino;
 using Rhino.Display;
 using Rhino.Geometry;
-using Rhino.Runtime.InProcess;
 using Rhino.UI;
 using System;
 using System.Collections.Generic;

@@ -391,7 +391,7 @@ public class GECPanel : Panel, IPanel, IHelp
     ViewModel.PropertyChanged += OnViewModelConduitVisibleChanged;
 
     const int colorTabHeight = 10;
-    int colorTabWidth = Runtime.HostUtils.RunningOnOSX ? 15 : 20;
+    int colorTabWidth = Rhino.Runtime.HostUtils.RunningOnOSX ? 15 : 20;
     ColorDrawable g0Color = new ColorDrawable(nameof(GlobalEdgeContinuityViewModel.G0Color), colorTabHeight, colorTabWidth) { FullWidth = true };
     ColorDrawable g1Color = new ColorDrawable(nameof(GlobalEdgeContinuityViewModel.G1Color), colorTabHeight, colorTabWidth){FullWidth = true};
     ColorDrawable g2Color = new ColorDrawable(nameof(GlobalEdgeContinuityViewModel.G2Color), colorTabHeight, colorTabWidth){FullWidth = true};

@@ -178,7 +178,7 @@ namespace Commands.Commands.GlobalEdgeContinuity
         public static bool TryLoad(out List<EvaluationSettingsProfile> profiles)
         {
             profiles = null;
-            var settings = RhinoAppSettings.AddChild("GlobalEdgeContinuity");
+            var settings = PersistentSettings.RhinoAppSettings.AddChild("GlobalEdgeContinuity");
             if ( !settings.TryGetString("ui-state", out var ui_state) || ui_state == null )
                 return false;
 
@@ -202,7 +202,7 @@ namespace Commands.Commands.GlobalEdgeContinuity
         /// </summary>
         public static bool Save(IEnumerable<EvaluationSettingsProfile> profiles)
         {
-            var settings = RhinoAppSettings.AddChild("GlobalEdgeContinuity");
+            var settings = PersistentSettings.RhinoAppSettings.AddChild("GlobalEdgeContinuity");
             var ui_state = ToJson(profiles);
             if (string.IsNullOrEmpty(ui_state))
                 return false;

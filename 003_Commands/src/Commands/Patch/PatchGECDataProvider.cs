@@ -106,7 +106,7 @@ namespace Commands.Commands.Patch
 						foreach (int index in edge.AdjacentFaces())
 						{
 							BrepFace face = brepEdge.Faces[index];
-							faces.Add(face.DuplicateFace(duplicateMesh: false));
+							faces.Add(face.DuplicateFace(duplicateMeshes: false));
 						}
 					}
 				}

@@ -23,6 +23,30 @@ namespace Commands.Commands.Patch
 
     internal PatchModel Duplicate() => new PatchModel(this);
 
+    public PatchModel()
+    {
+      ConstraintObjectRefs = new TrulyObservableOrderedSet<ObjRefContinuity>();
+      Tolerance = 0.001;
+      AngleTolerance = 1.0;
+      CurvatureTolerance = 0.007;
+      FlatRadius = 1000.0;
+      InternalTolerance = 0.01;
+      DegreeU = 5;
+      DegreeV = 5;
+      SpansU = 1;
+      SpansV = 1;
+      Domain = RhinoVariationalDomain.Molded;
+      PerformRefinements = true;
+      Refinements = 7;
+      Stiffness = 50.0;
+    }
+
+    /// <summary>A copy of the source with its own, refreshed references (see OnDuplicate).</summary>
+    internal PatchModel(PatchModel source) : this()
+    {
+      OnDuplicate(source);
+    }
+
     /// <summary>
     /// Moving the object breaks the link to its inputs, so the constraint list is emptied and
     /// history cannot regenerate it.

@@ -108,6 +108,7 @@ namespace Commands.Commands.Patch
     /// </summary>
     /// <param name="viewModel">ViewModel to get the patch and preview options from</param>
     public PatchPreview(PatchViewModel viewModel)
+      : base(viewModel.Document, viewModel.Constraints.Select(o => o.ObjRef).ToArray())
     {
       ViewModel = viewModel;
     }

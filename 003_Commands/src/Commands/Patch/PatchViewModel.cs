@@ -949,6 +949,18 @@ namespace Commands.Commands.Patch
 
     internal TrulyObservableOrderedSet<ObjRefContinuity> Constraints => Model.ConstraintObjectRefs;
 
+    /// <summary>
+    /// The first visual analysis mode shown on a surface or polysurface among the constraints, so
+    /// the committed patch can show it too; false when none shows one.
+    /// </summary>
+    internal bool VisualAnalysisMode(out Rhino.Display.VisualAnalysisMode mode)
+    {
+      mode = Constraints.Select(o => o.ObjRef.Object()).Where(obj => obj != null && obj.InVisualAnalysisMode())
+                        .Where(obj => obj.Geometry is Brep || obj.Geometry is Surface).SelectMany(obj => obj.GetActiveVisualAnalysisModes())
+                        .FirstOrDefault();
+      return mode != null;
+    }
+
     internal IEnumerable<ObjRefContinuity> AllConstraints => Model.ConstraintObjectRefs;
 
     internal IEnumerable<ObjRefContinuity> CurveConstraints

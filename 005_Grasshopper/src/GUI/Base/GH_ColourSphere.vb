@@ -206,6 +206,79 @@ Namespace Grasshopper.GUI.Base
       RenderGripFront(G)
     End Sub
 
+    ''' <summary>
+    ''' The grip while the chosen point lies on the far half of the sphere (Z &lt; 0): drawn faint, under
+    ''' the sphere, so only what sticks out past the outline shows.
+    ''' </summary>
+    Private Sub RenderGripBack(ByVal G As Graphics)
+      Dim p As Point3d = m_sphere.PointAt(m_colour.X, m_colour.Y)
+      If (p.Z >= 0.0) Then Return
+      RenderGrip(G, p, 100)
+    End Sub
+
+    ''' <summary>
+    ''' The grip while the chosen point lies on the near half (Z ≥ 0), drawn over everything with the
+    ''' dashed grip region around it.
+    ''' </summary>
+    Private Sub RenderGripFront(ByVal G As Graphics)
+      Dim p As Point3d = m_sphere.PointAt(m_colour.X, m_colour.Y)
+      If (p.Z < 0.0) Then Return
+      RenderGripArea(G)
+      RenderGrip(G, p, 255)
+    End Sub
+
+    ''' <summary>
+    ''' Fills the grip shape at the point with the colour under it and remembers its box for hit
+    ''' testing. The grip radius is a tenth of the sphere radius.
+    ''' </summary>
+    Private Sub RenderGrip(ByVal G As Graphics, ByVal p As Point3d, ByVal alpha As Integer)
+      Dim pt As PointF = PointToControl(p)
+      Dim gripRadius As Single = CSng(0.1 * m_sphere.Radius)
+      m_gripBox = New RectangleF(pt.X - gripRadius, pt.Y - gripRadius, 2 * gripRadius, 2 * gripRadius)
+
+      ' The same mapping as CreateMesh: longitude 0..2π and latitude −π/2..π/2 to 0..1.
+      Dim fill As Color = ColourAt(m_colour.X / (2.0 * Math.PI), (m_colour.Y + Math.PI / 2.0) / Math.PI)
+      Dim path As GraphicsPath = GripShape(pt, gripRadius)
+      Dim brush As New SolidBrush(Color.FromArgb(alpha, fill))
+      Dim edge As New Pen(Color.FromArgb(alpha, Color.Black), 1)
+      G.SmoothingMode = SmoothingMode.AntiAlias
+      G.FillPath(brush, path)
+      G.DrawPath(edge, path)
+      brush.Dispose()
+      edge.Dispose()
+      path.Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' Cuts the circle where it crosses the world XY plane. over gets the half below the plane
+    ''' (midpoint Z &lt; 0) and under the half on or above it, as RenderArc sorts its pieces. A circle
+    ''' that does not cross the plane goes whole to its side and leaves the other arc invalid.
+    ''' </summary>
+    Private Sub SplitCircle(ByVal c As Circle, ByRef over As Arc, ByRef under As Arc)
+      over = New Arc()
+      under = New Arc()
+
+      Dim t0 As Double
+      Dim t1 As Double
+      Dim pieces As New List(Of Arc)
+      If (Intersection.PlaneCircle(Plane.WorldXY, c, t0, t1) = PlaneCircleIntersection.Secant) Then
+        Dim a0 As Double = Math.Min(t0, t1)
+        Dim a1 As Double = Math.Max(t0, t1)
+        pieces.Add(New Arc(c, New Interval(a0, a1)))
+        pieces.Add(New Arc(c, New Interval(a1, a0 + 2.0 * Math.PI)))
+      Else
+        pieces.Add(New Arc(c, 2.0 * Math.PI))
+      End If
+
+      For Each piece As Arc In pieces
+        If (piece.MidPoint.Z < 0.0) Then
+          over = piece
+        Else
+          under = piece
+        End If
+      Next
+    End Sub
+
     Private Sub RenderFCMesh(ByVal G As Graphics)
       If (m_image Is Nothing) Then
         Dim tmp As Mesh = Me.Mesh
@@ -533,7 +606,7 @@ Namespace Grasshopper.GUI.Base
       ' centre.
       Dim angle As Double = Math.Atan2(CDbl(pt.Y - center.Y), CDbl(pt.X - center.X))
       angle = RhinoMath.ToDegrees(angle)
-      Dim rout As New Matrix
+      Dim rout As New Drawing2D.Matrix
       rout.RotateAt(CSng(angle), pt)
       path.Transform(rout)
       Return path

@@ -69,7 +69,7 @@ Public Class GH_DocumentPreviewColourSettingsFrontEnd
     Private Sub DocumentSettingsChanged(sender As Object, e As GH_DocSettingsEventArgs)
 
         ' Other settings kinds leave the preview colours alone.
-        If e.Kind = GH_DocSettingsEventArgs.SettingsKind.Preview Then
+        If e.Kind = GH_DocumentSettings.Preview Then
             NormalPreview.Colour = e.Document.PreviewColour
             SelectedPreview.Colour = e.Document.PreviewColourSelected
         End If

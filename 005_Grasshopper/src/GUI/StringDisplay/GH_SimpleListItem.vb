@@ -59,7 +59,7 @@ Namespace Grasshopper.GUI.StringDisplay
 #End Region
 
     Public Overridable Function ComputeSize(ByVal layoutWidth As Integer) As System.Drawing.Size Implements IGH_ListItem.ComputeSize
-      Return GH_FontServer.MeasureString(m_text, GH_FontServer.Console, layoutWidth)
+      Return GH_Convert.ToSize(GH_FontServer.MeasureString(m_text, GH_FontServer.Console, layoutWidth))
     End Function
 
     Public Overridable Sub RenderItem(ByVal G As System.Drawing.Graphics, ByVal destination As System.Drawing.Rectangle) Implements IGH_ListItem.RenderItem
@@ -125,7 +125,7 @@ Namespace Grasshopper.GUI.StringDisplay
 
     Public Overrides Function ComputeSize(ByVal layoutWidth As Integer) As System.Drawing.Size
       If Wrap Then
-        Return GH_FontServer.MeasureString(Me.Text, Me.Font, layoutWidth)
+        Return GH_Convert.ToSize(GH_FontServer.MeasureString(Me.Text, Me.Font, layoutWidth))
       Else
         ' An unwrapped row is the full layout width and one line high, measured from a fixed
         ' sample string. Every unwrapped row in the same font therefore gets the same height,
@@ -237,6 +237,27 @@ Namespace Grasshopper.GUI.StringDisplay
 
     Private Sub DestroyCache()
       m_boundingBox = Rectangle.Empty
+    End Sub
+
+    ''' <summary>
+    ''' Stacks the items from y = 0 downwards, each as wide as the destination and one pixel taller
+    ''' than the size it computes for that width. Only destination.Width is used. For computed
+    ''' heights 14 and 20 the boxes are (0, 0, w, 15) and (0, 15, w, 21), and the total box is 36
+    ''' high.
+    ''' </summary>
+    Private Sub BuildCache(ByVal destination As Rectangle)
+      DestroyCache()
+      If m_items.Count = 0 Then Return
+
+      Dim runner As Integer = 0
+      Dim width As Integer = destination.Width
+      For Each item As T In m_items
+        Dim height As Integer = item.ComputeSize(width).Height + 1
+        item.BoundingBox = New Rectangle(0, runner, width, height)
+        runner += height
+      Next
+
+      m_boundingBox = Rectangle.Union(m_items(0).BoundingBox, m_items(m_items.Count - 1).BoundingBox)
     End Sub
 
     Public Overloads Sub RenderScrollBar(ByVal G As Graphics, ByVal destination As System.Drawing.Rectangle, ByVal scrollRatio As Double, ByRef scrollRectangle As Rectangle)

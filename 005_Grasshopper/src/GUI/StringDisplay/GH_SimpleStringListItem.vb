@@ -99,7 +99,7 @@ Namespace Grasshopper.GUI.StringDisplay
     End Property
 
     Public Overridable Function ComputeSize(ByVal layoutWidth As Integer) As Size Implements IGH_StringListItem.ComputeSize
-      Return GH_FontServer.MeasureString(m_text, m_font, layoutWidth)
+      Return Kernel.GH_Convert.ToSize(Kernel.GH_FontServer.MeasureString(m_text, m_font, layoutWidth))
     End Function
     ''' <summary>
     ''' Empty text or a missing font draws nothing. The brush and format are created per call and

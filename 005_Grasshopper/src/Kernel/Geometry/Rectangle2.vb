@@ -90,7 +90,7 @@ Namespace Grasshopper.Kernel.Geometry
     ''' </summary>
     ''' <param name="pt">Point to test.</param>
     ''' <returns>Node2 that is (>= 0.0 and <= 1.0, >= 0.0 and <= 1.0).</returns>
-    Public Function ParameterAt(ByVal pt As Node2) As Node2
+    Public Overloads Function ParameterAt(ByVal pt As Node2) As Node2
       Return Me.ParameterAt(pt.x, pt.y)
     End Function
     ''' <summary>
@@ -163,7 +163,7 @@ Namespace Grasshopper.Kernel.Geometry
     ''' </summary>
     ''' <param name="pt">Point to test.</param>
     ''' <returns>Containment information.</returns>
-    Public Function Includes(ByVal pt As Node2) As Containment
+    Public Overloads Function Includes(ByVal pt As Node2) As Containment
       Return Me.Includes(pt.x, pt.y)
     End Function
     ''' <summary>

@@ -95,7 +95,7 @@ Namespace Grasshopper.Kernel.Parameters
       Dim count = lights.Count
       ' An empty collection raises a runtime error and leaves every colour unchanged.
       If count < 1 Then
-        AddRuntimeError("No lights are selected")
+        AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "No lights are selected")
         Return
       End If
 

@@ -23,28 +23,24 @@ Namespace Grasshopper.Kernel.Special
     ''' no graph, values pass through unchanged.
     ''' </summary>
     Public Class EH_GraphMapper
-        Inherits EH_Param(Of EH_Number)
-        Implements IEH_StateAwareObject
+        Inherits GH_Param(Of GH_Number)
+        Implements IGH_StateAwareObject
 
 #Region "constructor; destructor"
         Public Sub New()
-            MyBase.New(New EH_InstanceDescription("Graph Mapper", "Graph", "Represents a numeric mapping function", "Params", "Special"), False)
+            MyBase.New(New GH_InstanceDescription("Graph Mapper", "Graph", "Represents a numeric mapping function", "Params", "Special"), False)
         End Sub
-        Public Overrides Function CreateStandAloneAttributes() As Boolean
-            If (Not Me.Attributes Is Nothing) Then ASSERT(New Guid("{57DAB3B0-0AEF-41a5-B7D9-B88CAB5BB0FD}"), "Attributes already exist")
-
+        Public Overrides Sub CreateAttributes()
             m_Attributes = New EH_GraphMapperAttributes(Me)
-
-            Return True
-        End Function
+        End Sub
 #End Region
 
 #Region "properties"
-        Public Property Container() As EH_GraphContainer
+        Public Property Container() As GH_GraphContainer
             Get
                 Return m_container
             End Get
-            Set(ByVal value As EH_GraphContainer)
+            Set(ByVal value As GH_GraphContainer)
                 ' Assigning the same container is a no-op, so the handler is never attached twice.
                 If (value Is Me.m_container) Then Exit Property
 
@@ -67,7 +63,8 @@ Namespace Grasshopper.Kernel.Special
 
                 ' Layout runs before PrepareForUse and OnGraphChanged. OnGraphChanged raises
                 ' GraphChanged, which expires the solution.
-                Me.Attributes.Layout()
+                Me.Attributes.ExpireLayout()
+                Me.Attributes.PerformLayout()
                 If (Not m_container Is Nothing) Then
                     m_container.PrepareForUse()
                     m_container.OnGraphChanged(False)
@@ -76,18 +73,18 @@ Namespace Grasshopper.Kernel.Special
                 End If
             End Set
         End Property
-        Public ReadOnly Property Graph() As IEH_Graph
+        Public ReadOnly Property Graph() As IGH_Graph
             Get
                 If (m_container Is Nothing) Then Return Nothing
                 Return m_container.Graph
             End Get
         End Property
-        Private Sub GraphChanged(ByVal sender As EH_GraphContainer, ByVal bIntermediate As Boolean)
+        Private Sub GraphChanged(ByVal sender As GH_GraphContainer, ByVal bIntermediate As Boolean)
             ExpireSolution(True)
         End Sub
-        Public Overrides ReadOnly Property Kind(Optional ByVal bForceRecompute As Boolean = False) As EH_ParamKind
+        Public Overrides ReadOnly Property Kind() As GH_ParamKind
             Get
-                Return EH_ParamKind.floating
+                Return GH_ParamKind.floating
             End Get
         End Property
         Public Overrides ReadOnly Property IsPreviewCapable() As Boolean
@@ -111,11 +108,11 @@ Namespace Grasshopper.Kernel.Special
             Try
                 Dim nNaNs As Integer = 0
 
-                For Each branch In m_VolatileData.Branches
+                For Each branch In m_data.Branches
                     For i As Integer = 0 To branch.Count - 1
                         If (branch(i) Is Nothing) Then Continue For
                         Dim value As Double = m_container.ValueAt(branch(i).Value)
-                        branch(i) = New EH_Number(value)
+                        branch(i) = New GH_Number(value)
                         If (Double.IsNaN(value) = True) Then nNaNs += 1
                     Next i
                 Next branch
@@ -124,15 +121,15 @@ Namespace Grasshopper.Kernel.Special
                     ' Example: 1 NaN reads "1 invalid number", while 3 read "3 invalid numbers".
                     Dim [suffix] As String = "s"
                     If (nNaNs = 1) Then [suffix] = String.Empty
-                    Me.AddRuntimeMessage(EH_RuntimeMessageLevel.Error, String.Format("Graph generated {0} invalid number{1}. Graph output contains #NaN values.", nNaNs, [suffix]))
+                    Me.AddRuntimeMessage(GH_RuntimeMessageLevel.Error, String.Format("Graph generated {0} invalid number{1}. Graph output contains #NaN values.", nNaNs, [suffix]))
                 End If
             Catch ex As Exception
-                MyBase.AddRuntimeMessage(EH_RuntimeMessageLevel.Error, String.Format("Graph evaluator generated an error: {0}", ex.Message))
+                MyBase.AddRuntimeMessage(GH_RuntimeMessageLevel.Error, String.Format("Graph evaluator generated an error: {0}", ex.Message))
             End Try
         End Sub
-        Public Overrides ReadOnly Property Icon_24x24() As Bitmap
+        Protected Overrides ReadOnly Property Icon() As Bitmap
             Get
-                Return My.Resources.Resources.Default_24x24_GraphMapper
+                Return My.Resources.Res_ObjectIcons.Obj_GraphMapper_24x24
             End Get
         End Property
 
@@ -143,7 +140,7 @@ Namespace Grasshopper.Kernel.Special
         ''' Keeps one XML snapshot per graph type ID. The old entry is removed first, so a failed
         ''' serialization leaves no entry for that type.
         ''' </summary>
-        Private Sub RememberGraph(ByVal g As IEH_Graph)
+        Private Sub RememberGraph(ByVal g As IGH_Graph)
             If (g Is Nothing) Then Exit Sub
             Dim gid As Guid = g.GraphTypeID
             If (m_graph_history.ContainsKey(gid) = True) Then m_graph_history.Remove(gid)
@@ -159,7 +156,7 @@ Namespace Grasshopper.Kernel.Special
         ''' Overwrites the fresh graph's settings with the saved snapshot for its type, if one
         ''' exists. If anything fails, the graph keeps its defaults.
         ''' </summary>
-        Private Sub RecallGraph(ByVal g As IEH_Graph)
+        Private Sub RecallGraph(ByVal g As IGH_Graph)
             If (g Is Nothing) Then Exit Sub
             If (m_graph_history.ContainsKey(g.GraphTypeID) = False) Then Exit Sub
 
@@ -173,37 +170,37 @@ Namespace Grasshopper.Kernel.Special
                 Return False
             End Get
         End Property
-        Public Overrides Sub Menu_AppendDerivedItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
-            MyBase.Menu_AppendDerivedItems(iMenu)
+        Public Overrides Sub AppendAdditionalMenuItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
+            MyBase.AppendAdditionalMenuItems(iMenu)
 
             ' Locked and Default are disabled while there is no graph. The Locked check mark
             ' mirrors the container's LockGrips.
             Dim bGraphLocked As Boolean = False
             If (Not Container Is Nothing) Then bGraphLocked = Container.LockGrips
-            EH_DefinitionObject.Menu_AppendGenericMenuItem(iMenu, "Locked", New EventHandler(AddressOf Menu_LockClicked), Nothing, Nothing, (Not Graph Is Nothing), bGraphLocked)
-            EH_DefinitionObject.Menu_AppendGenericMenuItem(iMenu, "Default", New EventHandler(AddressOf Menu_DefaultClicked), Nothing, Nothing, (Not Graph Is Nothing), False)
+            GH_DocumentObject.Menu_AppendGenericMenuItem(iMenu, "Locked", New EventHandler(AddressOf Menu_LockClicked), Nothing, Nothing, (Not Graph Is Nothing), bGraphLocked)
+            GH_DocumentObject.Menu_AppendGenericMenuItem(iMenu, "Default", New EventHandler(AddressOf Menu_DefaultClicked), Nothing, Nothing, (Not Graph Is Nothing), False)
 
-            Dim gProxies As List(Of EH_GraphProxy) = EH_InstanceServer.ComponentServer.GraphProxyCache
-            Dim menuGraphTypes As ToolStripMenuItem = EH_DefinitionObject.Menu_AppendGenericMenuItem(iMenu, "Graph types", Nothing, Nothing, Nothing, True, False)
+            Dim gProxies As IList(Of GH_GraphProxy) = Instances.ComponentServer.GraphProxies
+            Dim menuGraphTypes As ToolStripMenuItem = GH_DocumentObject.Menu_AppendGenericMenuItem(iMenu, "Graph types", Nothing, Nothing, Nothing, True, False)
             ' Each graph-type item carries its proxy GUID as the tag, which
             ' Menu_GraphTypeItemClicked reads back.
-            EH_DefinitionObject.Menu_AppendGenericMenuItem(menuGraphTypes.DropDown, "None", New EventHandler(AddressOf Menu_NoGraphItemClicked), My.Resources.Resources.Graph_Blank_16x16, Nothing, True, Graph Is Nothing)
+            GH_DocumentObject.Menu_AppendGenericMenuItem(menuGraphTypes.DropDown, "None", New EventHandler(AddressOf Menu_NoGraphItemClicked), My.Resources.Res_ContextMenu.Graph_Blank_16x16, Nothing, True, Graph Is Nothing)
             Dim gidCurr As Guid = Guid.Empty
             If (Not Graph Is Nothing) Then gidCurr = Graph.GraphTypeID
-            For Each proxy As EH_GraphProxy In gProxies
-                EH_DefinitionObject.Menu_AppendGenericMenuItem(menuGraphTypes.DropDown, proxy.Name, New EventHandler(AddressOf Menu_GraphTypeItemClicked), proxy.Icon, proxy.GUID, True, (gidCurr = proxy.GUID))
+            For Each proxy As GH_GraphProxy In gProxies
+                GH_DocumentObject.Menu_AppendGenericMenuItem(menuGraphTypes.DropDown, proxy.Name, New EventHandler(AddressOf Menu_GraphTypeItemClicked), proxy.Icon, proxy.GUID, True, (gidCurr = proxy.GUID))
             Next proxy
         End Sub
         Private Sub Menu_LockClicked(ByVal sender As Object, ByVal e As EventArgs)
             If (Container Is Nothing) Then Exit Sub
             Container.LockGrips = (Not Container.LockGrips)
-            EH_InstanceServer.RegenCanvas()
+            Instances.RedrawCanvas()
         End Sub
         Private Sub Menu_DefaultClicked(ByVal sender As Object, ByVal e As EventArgs)
             If (Me.Graph Is Nothing) Then Exit Sub
             ' Emits a fresh graph of the same type and skips both the history and RememberGraph,
             ' so the current settings are discarded.
-            Dim g As IEH_Graph = EH_InstanceServer.ComponentServer.EmitGraph(Me.Graph.GraphTypeID)
+            Dim g As IGH_Graph = Instances.ComponentServer.EmitGraph(Me.Graph.GraphTypeID)
             If (g Is Nothing) Then Exit Sub
             g.PrepareForUse()
             Container.Graph = g
@@ -221,7 +218,7 @@ Namespace Grasshopper.Kernel.Special
             Dim menu As ToolStripMenuItem = CType(sender, ToolStripMenuItem)
             Dim gid As Guid = CType(menu.Tag, Guid)
 
-            Dim g As IEH_Graph = EH_InstanceServer.ComponentServer.EmitGraph(CType(menu.Tag, Guid))
+            Dim g As IGH_Graph = Instances.ComponentServer.EmitGraph(CType(menu.Tag, Guid))
             If (g Is Nothing) Then Exit Sub
             ' Saves the current graph before switching. RecallGraph runs after PrepareForUse, so
             ' the remembered values replace the defaults.
@@ -230,13 +227,13 @@ Namespace Grasshopper.Kernel.Special
             g.PrepareForUse()
             RecallGraph(g)
 
-            Dim gc As EH_GraphContainer = Container
+            Dim gc As GH_GraphContainer = Container
             ' Clearing first makes the later assignment of gc go through the full setter path
             ' (hook, layout, prepare, change event). Assigning the same instance directly would be
             ' a no-op.
             Container = Nothing
             If (gc Is Nothing) Then
-                gc = New EH_GraphContainer(g)
+                gc = New GH_GraphContainer(g)
             Else
                 gc.Graph = g
             End If
@@ -246,7 +243,7 @@ Namespace Grasshopper.Kernel.Special
         Public Overrides Property Description() As String
             Get
                 If (Graph Is Nothing) Then Return MyBase.Description
-                Return MyBase.Description + lf + Graph.Description
+                Return MyBase.Description + vbLf + Graph.Description
             End Get
             Set(ByVal value As String)
                 MyBase.Description = value
@@ -260,157 +257,114 @@ Namespace Grasshopper.Kernel.Special
                     Case 0
                         Return String.Format("Empty graph mapper object")
                     Case 1
-                        Return String.Format("{0} values inherited from 1 source…", vcnt) + lf + Me.VolatileDataDescription
+                        Return String.Format("{0} values inherited from 1 source…", vcnt) + vbLf + Me.VolatileDataDescription()
                     Case Else
-                        Return String.Format("{0} values inherited from {1} sources…", vcnt, cnt) + lf + Me.VolatileDataDescription
+                        Return String.Format("{0} values inherited from {1} sources…", vcnt, cnt) + vbLf + Me.VolatileDataDescription()
                 End Select
             End Get
         End Property
         Protected Friend Overrides Function HtmlHelp_Source() As String
-            Dim H As New EH_HtmlFormatter(Me)
+            Dim H As New GH_HtmlFormatter(Me)
 
             H.Title = "Graph mapper"
-            H.Description = "Graph mapper objects allow you to remap a set of numbers. By default the {x} and {y} domains of a graph function are unit domains (0.0 ~ 1.0), but these can be adjusted via the Graph Editor. Graph mappers can contain a single mapping function which can be picked through the context menu. Graphs typically have grips (little circles) which can be used to modify the variables that define the graph equation. <BR> <BR> " + lf + "By default, a graph mapper objects contains no graph and performs a 1:1 mapping of values."
+            H.Description = "Graph mapper objects allow you to remap a set of numbers. By default the {x} and {y} domains of a graph function are unit domains (0.0 ~ 1.0), but these can be adjusted via the Graph Editor. Graph mappers can contain a single mapping function which can be picked through the context menu. Graphs typically have grips (little circles) which can be used to modify the variables that define the graph equation. <BR> <BR> " + vbLf + "By default, a graph mapper objects contains no graph and performs a 1:1 mapping of values."
             H.ContactURI = "contact@vendor.example"
 
-            H.AddRemark("You can activate the Graph Editor by double clicking on a Graph mapper object. The Graph Editor allows you to alter the range and domain of the mapping function as well as some other setting (graph specific).", EH_HtmlFormatterPalette.Black, EH_HtmlFormatterPalette.White)
-            H.AddRemark("If you lock a graph, you will no longer be able to drag the grips. If you want to change a locked graph, you can either unlock it temporarily or use the Graph Editor, which is never locked.", EH_HtmlFormatterPalette.Black, EH_HtmlFormatterPalette.White)
-            H.AddRemark("When you switch between different graph types, and the new type has already been loaded by the current Graph Mapper object, then the old values will be restored. If you want to revert back to default settings, use the Default command in the menu.", EH_HtmlFormatterPalette.Black, EH_HtmlFormatterPalette.White)
+            H.AddRemark("You can activate the Graph Editor by double clicking on a Graph mapper object. The Graph Editor allows you to alter the range and domain of the mapping function as well as some other setting (graph specific).", GH_HtmlFormatterPalette.Black, GH_HtmlFormatterPalette.White)
+            H.AddRemark("If you lock a graph, you will no longer be able to drag the grips. If you want to change a locked graph, you can either unlock it temporarily or use the Graph Editor, which is never locked.", GH_HtmlFormatterPalette.Black, GH_HtmlFormatterPalette.White)
+            H.AddRemark("When you switch between different graph types, and the new type has already been loaded by the current Graph Mapper object, then the old values will be restored. If you want to revert back to default settings, use the Default command in the menu.", GH_HtmlFormatterPalette.Black, GH_HtmlFormatterPalette.White)
 
             Return H.HtmlFormat()
         End Function
 
 
-        Public Overrides Function RespondToMouseDown(ByVal sender As EH_Canvas, ByVal e As EH_CanvasMouseEvent) As EH_ObjectResponse
+        ''' <summary>
+        ''' Called by the attributes first: the graph gets the mouse before the resize borders and
+        ''' the canvas. Ignore passes the event on.
+        ''' </summary>
+        Public Function RespondToMouseDown(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
             If (e.Button = Windows.Forms.MouseButtons.Left) Then
                 If (Not Graph Is Nothing) Then
                     ' The graph gets the first chance at left clicks. The resize border is checked
                     ' only if the graph does not respond.
-                    Dim response As EH_ObjectResponse = m_container.RespondToMouseDown(sender, e)
+                    Dim response As GH_ObjectResponse = m_container.RespondToMouseDown(sender, e)
                     Select Case response
-                        Case Grasshopper.GUI.Canvas.EH_ObjectResponse.Capture
+                        Case Grasshopper.GUI.Canvas.GH_ObjectResponse.Capture
                             m_GraphInteraction = True
                             sender.Cursor = Cursors.Default
-                            Return EH_ObjectResponse.Capture
-                        Case Grasshopper.GUI.Canvas.EH_ObjectResponse.HandledButNoCaptureRequired
+                            Return GH_ObjectResponse.Capture
+                        Case Grasshopper.GUI.Canvas.GH_ObjectResponse.Handled
                             m_GraphInteraction = False
                             sender.Cursor = Cursors.Default
-                            Return EH_ObjectResponse.HandledButNoCaptureRequired
-                        Case Grasshopper.GUI.Canvas.EH_ObjectResponse.Release
+                            Return GH_ObjectResponse.Handled
+                        Case Grasshopper.GUI.Canvas.GH_ObjectResponse.Release
                             m_GraphInteraction = False
                             sender.Cursor = Cursors.Default
-                            Return EH_ObjectResponse.Release
+                            Return GH_ObjectResponse.Release
                         Case Else
                             'ignore
                     End Select
                 End If
-
-                ' Border strips are 6 units wide, and resizing is limited to a minimum size of 50
-                ' by 50.
-                Dim components As List(Of EH_BorderComponent) = EH_BorderComponent.CreateBorderComponents(Me.Attributes.BoundingBox, 6)
-                For Each cmpo As EH_BorderComponent In components
-                    If (cmpo.Region.Contains(e.CanvasLocation) = True) Then
-                        m_Size_Border = New EH_ResizeBorderComponent(cmpo)
-                        m_Size_Border.Setup(Me.Attributes, e.CanvasLocation, New Size(50, 50))
-                        Return EH_ObjectResponse.Capture
-                    End If
-                Next cmpo
             End If
 
-            Return EH_ObjectResponse.Ignore
+            Return GH_ObjectResponse.Ignore
         End Function
-        Public Overrides Function RespondToMouseUp(ByVal sender As EH_Canvas, ByVal e As EH_CanvasMouseEvent) As EH_ObjectResponse
-            ' An active resize ends here, before the graph sees the mouse-up.
-            If (Not m_Size_Border Is Nothing) Then
-                m_Size_Border = Nothing
-                Return EH_ObjectResponse.Release
-            End If
+        Public Function RespondToMouseUp(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
             If (Not Graph Is Nothing) Then
-                Dim response As EH_ObjectResponse = m_container.RespondToMouseUp(sender, e)
+                Dim response As GH_ObjectResponse = m_container.RespondToMouseUp(sender, e)
                 Select Case response
-                    Case Grasshopper.GUI.Canvas.EH_ObjectResponse.Capture
+                    Case Grasshopper.GUI.Canvas.GH_ObjectResponse.Capture
                         m_GraphInteraction = True
                         sender.Cursor = Cursors.Default
-                        Return EH_ObjectResponse.Capture
-                    Case Grasshopper.GUI.Canvas.EH_ObjectResponse.HandledButNoCaptureRequired
+                        Return GH_ObjectResponse.Capture
+                    Case Grasshopper.GUI.Canvas.GH_ObjectResponse.Handled
                         m_GraphInteraction = False
                         sender.Cursor = Cursors.Default
-                        Return EH_ObjectResponse.HandledButNoCaptureRequired
-                    Case Grasshopper.GUI.Canvas.EH_ObjectResponse.Release
+                        Return GH_ObjectResponse.Handled
+                    Case Grasshopper.GUI.Canvas.GH_ObjectResponse.Release
                         m_GraphInteraction = False
-                        sender.Regen()
-                        Return EH_ObjectResponse.Release
+                        sender.Refresh()
+                        Return GH_ObjectResponse.Release
                     Case Else
                         'ignore
                 End Select
             End If
             Return Nothing
         End Function
-        Public Overrides Function RespondToMouseMove(ByVal sender As EH_Canvas, ByVal e As EH_CanvasMouseEvent) As EH_ObjectResponse
+        Public Function RespondToMouseMove(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
             If (Not Graph Is Nothing) Then
-                Dim response As EH_ObjectResponse = m_container.RespondToMouseMove(sender, e)
+                Dim response As GH_ObjectResponse = m_container.RespondToMouseMove(sender, e)
                 Select Case response
-                    Case Grasshopper.GUI.Canvas.EH_ObjectResponse.Capture
+                    Case Grasshopper.GUI.Canvas.GH_ObjectResponse.Capture
                         m_GraphInteraction = True
-                        Return EH_ObjectResponse.Capture
-                    Case Grasshopper.GUI.Canvas.EH_ObjectResponse.HandledButNoCaptureRequired
+                        Return GH_ObjectResponse.Capture
+                    Case Grasshopper.GUI.Canvas.GH_ObjectResponse.Handled
                         m_GraphInteraction = False
-                        Return EH_ObjectResponse.HandledButNoCaptureRequired
-                    Case Grasshopper.GUI.Canvas.EH_ObjectResponse.Release
+                        Return GH_ObjectResponse.Handled
+                    Case Grasshopper.GUI.Canvas.GH_ObjectResponse.Release
                         m_GraphInteraction = False
-                        Return EH_ObjectResponse.Release
+                        Return GH_ObjectResponse.Release
                     Case Else
                         sender.Cursor = Cursors.Default
                         ' While a graph drag is active, moves the graph does not respond to are
                         ' ignored instead of falling through to border handling.
-                        If (m_GraphInteraction = True) Then Return EH_ObjectResponse.Ignore
+                        If (m_GraphInteraction = True) Then Return GH_ObjectResponse.Ignore
                 End Select
             End If
 
-            Select Case e.Button
-                ' With no button pressed, this only sets the resize cursor. A region with index
-                ' None is not claimed.
-                Case MouseButtons.None
-                    Dim components As List(Of EH_BorderComponent) = EH_BorderComponent.CreateBorderComponents(Me.Attributes.BoundingBox, 6)
-                    For Each cmpo As EH_BorderComponent In components
-                        If (cmpo.Region.Contains(e.CanvasLocation) = True) Then
-                            sender.Cursor = cmpo.Size_Cursor
-                            If (cmpo.Index = EH_BorderIndex.None) Then Return EH_ObjectResponse.Ignore Else Return EH_ObjectResponse.HandledButNoCaptureRequired
-                        End If
-                    Next cmpo
-                    Return EH_ObjectResponse.Ignore
-
-                Case MouseButtons.Left
-                    If (Not m_Size_Border Is Nothing) Then
-                        Dim tmpRg As RectangleF = Nothing
-                        Dim tmpPv As PointF = Nothing
-                        m_Size_Border.Solve(e.CanvasLocation, tmpRg, tmpPv)
-
-                        ' Solve returns the new box and pivot. The layout must be expired and the
-                        ' canvas regenerated for the resize to show.
-                        Me.Attributes.Pivot = tmpPv
-                        Me.Attributes.BoundingBox = tmpRg
-                        Me.Attributes.ExpireLayout()
-
-                        sender.Regen()
-
-                        Return EH_ObjectResponse.Ignore
-                    End If
-
-            End Select
-
             Return Nothing
         End Function
-        Public Overrides Function RespondToMouseDoubleClick(ByVal sender As EH_Canvas, ByVal e As EH_CanvasMouseEvent) As EH_ObjectResponse
+
+        Public Function RespondToMouseDoubleClick(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
             ' The double click is consumed even when there is no graph, but no editor opens.
-            If (Me.Graph Is Nothing) Then Return EH_ObjectResponse.HandledButNoCaptureRequired
-            Dim gw As EH_GraphEditor = New EH_GraphEditor()
+            If (Me.Graph Is Nothing) Then Return GH_ObjectResponse.Handled
+            Dim gw As GH_GraphEditor = New GH_GraphEditor()
 
             gw.SetGraph(Me.Container)
 
-            EH_WindowsFormUtil.CenterFormOnCursor(gw, True)
+            GH_WindowsFormUtil.CenterFormOnCursor(gw, True)
 
-            Dim dr As DialogResult = gw.ShowDialog(EH_InstanceServer.ActiveWindow)
+            Dim dr As DialogResult = gw.ShowDialog(Instances.ActiveWindow)
 
             ' The edited container takes the current lock state, and assigning it through
             ' Container expires the solution. Cancel leaves everything unchanged.
@@ -422,7 +376,7 @@ Namespace Grasshopper.Kernel.Special
             ' The dialog is disposed on both OK and Cancel.
             gw.Dispose()
 
-            Return EH_ObjectResponse.HandledButNoCaptureRequired
+            Return GH_ObjectResponse.Handled
         End Function
 
         Public Overrides ReadOnly Property ComponentGuid() As System.Guid
@@ -453,7 +407,7 @@ Namespace Grasshopper.Kernel.Special
 
             Dim ired As GH_IReader = reader.FindChunk("LocalGraph")
             If (Not ired Is Nothing) Then
-                Dim gc As New EH_GraphContainer(Nothing)
+                Dim gc As New GH_GraphContainer(Nothing)
                 If (gc.Read(ired) = False) Then Return False
                 Container = gc
             End If
@@ -461,7 +415,7 @@ Namespace Grasshopper.Kernel.Special
             Return True
         End Function
 
-        Public Function SaveState() As String Implements IEH_StateAwareObject.SaveState
+        Public Function SaveState() As String Implements IGH_StateAwareObject.SaveState
             ' "null" marks no container, and LoadState compares it case-insensitively.
             If (m_container Is Nothing) Then Return "null"
 
@@ -469,7 +423,7 @@ Namespace Grasshopper.Kernel.Special
             m_container.Write(iwr)
             Return iwr.Serialize_Xml()
         End Function
-        Public Sub LoadState(ByVal state As String) Implements IEH_StateAwareObject.LoadState
+        Public Sub LoadState(ByVal state As String) Implements IGH_StateAwareObject.LoadState
             Container = Nothing
             If (state.Equals("null", StringComparison.OrdinalIgnoreCase)) Then
                 ExpireSolution(False)
@@ -481,7 +435,7 @@ Namespace Grasshopper.Kernel.Special
             ' is not expired.
             If (itr.Deserialize_Xml(state) = False) Then Exit Sub
 
-            Dim gc As New EH_GraphContainer(Nothing)
+            Dim gc As New GH_GraphContainer(Nothing)
             If (gc.Read(itr) = False) Then Exit Sub
 
             Container = gc
@@ -491,8 +445,7 @@ Namespace Grasshopper.Kernel.Special
 #End Region
 
 #Region "dependent variables"
-        Private m_container As EH_GraphContainer
-        Private m_Size_Border As EH_ResizeBorderComponent
+        Private m_container As GH_GraphContainer
         ''' <summary>
         ''' Keyed by graph type ID. Lives only for this object's lifetime because neither Write nor
         ''' SaveState stores it.

@@ -2,7 +2,9 @@ Imports System
 Imports System.ComponentModel
 Imports System.Drawing
 
+Imports Grasshopper.GUI
 Imports Grasshopper.GUI.Canvas
+Imports Grasshopper.Kernel.Attributes
 Imports Grasshopper.Kernel.Parameters
 Imports Grasshopper.Kernel.Graphs
 
@@ -11,64 +13,76 @@ Namespace Grasshopper.Kernel.Special
 
 #Region "Attributes"
   Partial Public Class EH_GraphMapperAttributes
-    Inherits EH_Attributes
+    Inherits GH_ResizableAttributes(Of EH_GraphMapper)
 
 #Region "Constructor"
     Public Sub New(ByVal nOwner As EH_GraphMapper)
-      If (nOwner Is Nothing) Then ASSERT(New Guid("{0B41ED0E-D00B-4831-BAB8-4552B70231C6}"), "Attributes cannot be constructed with a null-reference")
-      m_Owner = nOwner
-      ' Default size only; Layout_Internal later raises either side to at least 100.
-      m_boundingbox = New Rectangle(0, 0, 150, 150)
-      m_contentbox = m_boundingbox
+      MyBase.New(nOwner)
+      ' Default size only; Layout later raises either side to at least 100.
+      Bounds = New Rectangle(0, 0, 150, 150)
     End Sub
-    Public Overrides Function Duplicate() As IEH_Attributes
-      Dim rc As New EH_GraphMapperAttributes(m_Owner)
-      rc.CopyDefaultData(Me)
-      Return rc
-    End Function
 #End Region
 
 #Region "Member Access"
-    Public Overrides Property Owner() As IEH_DefinitionObject
-      Get
-        Return m_Owner
-      End Get
-      Set(ByVal iOwner As IEH_DefinitionObject)
-        If (iOwner Is Nothing OrElse Not TypeOf iOwner Is EH_GraphMapper) Then ASSERT(New Guid("{5B5CFABE-7E5B-43e9-B182-5CE83261F4F2}"), "Owner property of EH_GraphMapperAttributes cannot be a non-EH_GraphMapper object")
-        m_Owner = iOwner
-      End Set
-    End Property
     Public Overrides ReadOnly Property PathName() As String
       Get
         Return "GraphMapper"
       End Get
     End Property
+    Protected Overrides ReadOnly Property MinimumSize As Size
+      Get
+        Return New Size(100, 100)
+      End Get
+    End Property
 #End Region
 
 #Region "Layout"
-    Protected Overrides Sub ExpireLayout_Internal()
-      ' Dropping the box makes Render_CreateUIObjects rebuild it from the new bounds and the
+    Public Overrides Sub ExpireLayout()
+      MyBase.ExpireLayout()
+      ' Dropping the box makes PrepareForRender rebuild it from the new bounds and the
       ' current message level.
+      If (r_graphbox IsNot Nothing) Then r_graphbox.Dispose()
       r_graphbox = Nothing
     End Sub
-    Protected Overrides Sub Layout_Internal()
+    Protected Overrides Sub Layout()
       ' The box follows the pivot and keeps its size, but never goes below 100 by 100.
-      m_boundingbox.Location = Pivot
-      m_boundingbox = EH_Convert.ToRectangle(m_boundingbox)
-      If (m_boundingbox.Width < 100) Then m_boundingbox.Width = 100
-      If (m_boundingbox.Height < 100) Then m_boundingbox.Height = 100
-      m_contentbox = m_boundingbox
+      MyBase.Layout()
+      Bounds = GH_Convert.ToRectangle(Bounds)
+      Dim content As RectangleF = Bounds
       ' The graph area sits 6 units inside the frame on every side, e.g. 150 by 150 gives 138 by
       ' 138.
-      m_contentbox.Inflate(-6, -6)
+      content.Inflate(-6, -6)
+      ContentBox = content
       ' The container region follows the content box, so the graph is drawn inside the frame.
-      If (Not m_Owner.Container Is Nothing) Then m_Owner.Container.Region = m_contentbox
+      If (Not Owner.Container Is Nothing) Then Owner.Container.Region = content
     End Sub
+#End Region
+
+#Region "Interaction"
+    ' The graph gets the mouse first; what it ignores goes to the resize borders.
+    Public Overrides Function RespondToMouseDown(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
+      Dim response As GH_ObjectResponse = Owner.RespondToMouseDown(sender, e)
+      If (response <> GH_ObjectResponse.Ignore) Then Return response
+      Return MyBase.RespondToMouseDown(sender, e)
+    End Function
+    Public Overrides Function RespondToMouseMove(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
+      Dim response As GH_ObjectResponse = Owner.RespondToMouseMove(sender, e)
+      If (response <> GH_ObjectResponse.Ignore) Then Return response
+      Return MyBase.RespondToMouseMove(sender, e)
+    End Function
+    Public Overrides Function RespondToMouseUp(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
+      Dim response As GH_ObjectResponse = Owner.RespondToMouseUp(sender, e)
+      If (response <> GH_ObjectResponse.Ignore) Then Return response
+      Return MyBase.RespondToMouseUp(sender, e)
+    End Function
+    Public Overrides Function RespondToMouseDoubleClick(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
+      Return Owner.RespondToMouseDoubleClick(sender, e)
+    End Function
 #End Region
 
 #Region "Render"
     Protected m_draw_domain_tags As Boolean = True
-    Protected r_graphbox As EH_UI_Box
+    Protected r_graphbox As GH_Capsule
     Public Property DrawDomainTags() As Boolean
       Get
         Return m_draw_domain_tags
@@ -77,37 +91,35 @@ Namespace Grasshopper.Kernel.Special
         m_draw_domain_tags = value
       End Set
     End Property
-    Protected Overrides Sub Render_CreateUIObjects(ByVal iCanvas As EH_Canvas)
+    Protected Overrides Sub PrepareForRender(ByVal iCanvas As GH_Canvas)
       ' The palette is chosen only when the box is built, which happens once per layout expiry.
       If (r_graphbox Is Nothing) Then
-        If (m_Owner.RuntimeMessageLevel = EH_RuntimeMessageLevel.Error) Then
-          r_graphbox = New EH_UI_Box(m_boundingbox, EH_Box_Palette.Error, _
-            30.0F, 5)
+        If (Owner.RuntimeMessageLevel = GH_RuntimeMessageLevel.Error) Then
+          r_graphbox = GH_Capsule.CreateCapsule(Bounds, GH_Palette.Error, 5, 30)
         Else
-          r_graphbox = New EH_UI_Box(m_boundingbox, EH_Box_Palette.Black, _
-            30.0F, 5)
+          r_graphbox = GH_Capsule.CreateCapsule(Bounds, GH_Palette.Black, 5, 30)
         End If
         r_graphbox.AddInputGrip(InputGrip.Y)
         r_graphbox.AddOutputGrip(OutputGrip.Y)
       End If
     End Sub
-    Protected Overrides Sub Render_Internal(ByVal iCanvas As EH_Canvas, _
-      ByVal iChannel As EH_CanvasChannel)
+    Protected Overrides Sub Render(ByVal iCanvas As GH_Canvas, ByVal graphics As Graphics, _
+      ByVal iChannel As GH_CanvasChannel)
 
-      If (iChannel = EH_CanvasChannel.First) Then
-        If (m_Owner.SourceCount > 0) Then
-          RenderConnections(iCanvas.Painter, m_Owner.Sources)
+      If (iChannel = GH_CanvasChannel.Wires) Then
+        If (Owner.SourceCount > 0) Then
+          RenderIncomingWires(iCanvas.Painter, Owner.Sources, Owner.WireDisplay)
         End If
       End If
 
-      If (iChannel = EH_CanvasChannel.Objects) Then
-        r_graphbox.RenderToDevice(iCanvas.Graphics, Selected, False)
+      If (iChannel = GH_CanvasChannel.Objects) Then
+        r_graphbox.Render(graphics, Selected, Owner.Locked, False)
         ' Without a graph, only the empty background is painted into the content box.
-        If (m_Owner.Graph Is Nothing) Then
-          EH_GraphContainer.Render_GraphBackground(iCanvas.Graphics, m_contentbox, _
+        If (Owner.Graph Is Nothing) Then
+          GH_GraphContainer.Render_GraphBackground(graphics, ContentBox, _
             False)
         Else
-          m_Owner.Container.Render(iCanvas.Graphics, m_draw_domain_tags)
+          Owner.Container.Render(graphics, m_draw_domain_tags, Nothing)
         End If
       End If
 

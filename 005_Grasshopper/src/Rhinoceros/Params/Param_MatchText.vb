@@ -205,6 +205,13 @@ Namespace Grasshopper.Rhinoceros.Params
     End Function
 
     ''' <summary>
+    ''' Matches as model names are compared: ignoring case, in the invariant culture.
+    ''' </summary>
+    Public Function MatchText(value As String, pattern As String) As Boolean
+      Return MatchText(value, pattern, True, CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>
     ''' Effects are reset to the same defaults that Write omits.
     ''' </summary>
     Public Overrides Sub RemoveEffects()

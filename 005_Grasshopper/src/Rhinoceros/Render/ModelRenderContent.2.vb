@@ -558,12 +558,83 @@ Namespace Grasshopper.Rhinoceros.Render
 
 #End Region
   
+    Friend ReadOnly Property Units As Rhino.LengthUnit
+      Get
+        Return If(Attribs.RenderContent?.ModelUnits, Rhino.LengthUnit.None)
+      End Get
+    End Property
+
+    Friend Function [GetChildTexture](ByVal slotName As String) As ModelRenderTexture
+      If Attribs.RenderContent Is Nothing Then Return Nothing
+
+      Dim content As Rhino.Render.RenderTexture = TryCast(Attribs.RenderContent.FindChild(slotName), Rhino.Render.RenderTexture)
+      If content Is Nothing Then Return Nothing
+
+      Return New ModelRenderTexture(content)
+    End Function
+
+    Friend Function [GetChildMaterial](ByVal slotName As String) As ModelRenderMaterial
+      If Attribs.RenderContent Is Nothing Then Return Nothing
+
+      Dim content As Rhino.Render.RenderMaterial = TryCast(Attribs.RenderContent.FindChild(slotName), Rhino.Render.RenderMaterial)
+      If content Is Nothing Then Return Nothing
+
+      Return New ModelRenderMaterial(content)
+    End Function
+
     Friend Shared Function ChildSlotAmount(ByVal renderContent As Rhino.Render.RenderContent, ByVal slotName As String) As Double?
       If renderContent Is Nothing Then Return Nothing
 
       ' The math runs in Single and is then widened. A slot amount of 100 gives (100 - 0.01) *
       ' 0.01, about 0.9999 rather than 1.0, and 50 gives about 0.4999.
       Return CDbl((CSng(renderContent.ChildSlotAmount(slotName)) - 0.01F) * 0.01F)
+    End Function
+
+    ''' <summary>
+    ''' A slot whose value field has the slot's own name (as "color-one" or the pbr slots): its
+    ''' child texture and the number or colour of that field.
+    ''' </summary>
+    Friend Function [GetTextureSlot](ByVal slotName As String) As ModelTextureSlot
+      If Attribs.RenderContent Is Nothing Then Return Nothing
+      Return New ModelTextureSlot(Attribs.RenderContent, slotName)
+    End Function
+
+    Friend Function [GetTextureSlot](ByVal slotName As String, ByVal colorName As String) As ModelTextureSlot
+      If Attribs.RenderContent Is Nothing Then Return Nothing
+
+      Dim childContent As Rhino.Render.RenderContent = Attribs.RenderContent.FindChild(slotName)
+      Dim colorField As Rhino.Render.Fields.Field = Attribs.RenderContent.Fields.GetField(colorName)
+      ' Returns Nothing only when neither the color field nor a child texture exists.
+      If colorField Is Nothing AndAlso childContent Is Nothing Then Return Nothing
+
+      Dim attrs As New ModelTextureSlot.Attributes With _
+      {
+        .Color = colorField?.GetValue(Of Rhino.Display.Color4f)(),
+        .Texture = CType(CType(childContent, Rhino.Render.RenderTexture), ModelRenderTexture),
+        .Enabled = If(childContent IsNot Nothing, Attribs.RenderContent.ChildSlotOn(slotName), False),
+        .Amount = If(childContent Is Nothing, New Double?, ChildSlotAmount(Attribs.RenderContent, slotName))
+      }
+      Return CType(attrs, ModelTextureSlot)
+    End Function
+
+    Friend Function [GetTextureSlot](ByVal slotName As String, ByVal colorName As String, ByVal numberName As String) As ModelTextureSlot
+      If Attribs.RenderContent Is Nothing Then Return Nothing
+
+      Dim colorField As Rhino.Render.Fields.Field = Attribs.RenderContent.Fields.GetField(colorName)
+      Dim numberField As Rhino.Render.Fields.Field = Attribs.RenderContent.Fields.GetField(numberName)
+      Dim childContent As Rhino.Render.RenderContent = Attribs.RenderContent.FindChild(slotName)
+      ' Returns Nothing only when the color field, the number field and the child are all absent.
+      If colorField Is Nothing AndAlso numberField Is Nothing AndAlso childContent Is Nothing Then Return Nothing
+
+      Dim attrs As New ModelTextureSlot.Attributes With _
+      {
+        .Color = colorField?.GetValue(Of Rhino.Display.Color4f)(),
+        .Number = numberField?.GetValue(Of Double)(),
+        .Texture = CType(CType(childContent, Rhino.Render.RenderTexture), ModelRenderTexture),
+        .Enabled = If(childContent IsNot Nothing, Attribs.RenderContent.ChildSlotOn(slotName), False),
+        .Amount = If(childContent Is Nothing, New Double?, ChildSlotAmount(Attribs.RenderContent, slotName))
+      }
+      Return CType(attrs, ModelTextureSlot)
     End Function
 
     ''' <summary>

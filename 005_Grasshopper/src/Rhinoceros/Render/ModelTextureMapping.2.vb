@@ -123,7 +123,7 @@ Namespace Grasshopper.Rhinoceros.Render
       ''' <summary>
       ''' Gets or sets the position of the texture mapping.
       ''' </summary>
-      Public Property Position() As Rhino.Geometry.Vector3d?
+      Public Property XYZOffset() As Rhino.Geometry.Vector3d?
         Get
           Return _Position
         End Get
@@ -137,7 +137,7 @@ Namespace Grasshopper.Rhinoceros.Render
       ''' <summary>
       ''' Gets or sets the rotation of the texture mapping.
       ''' </summary>
-      Public Property Rotation() As Rhino.Geometry.Vector3d?
+      Public Property XYZRotation() As Rhino.Geometry.Vector3d?
         Get
           Return _Rotation
         End Get
@@ -151,7 +151,7 @@ Namespace Grasshopper.Rhinoceros.Render
       ''' <summary>
       ''' Gets or sets the size of the texture mapping.
       ''' </summary>
-      Public Property Size() As Rhino.Geometry.Vector3d?
+      Public Property XYZSize() As Rhino.Geometry.Vector3d?
         Get
           Return _Size
         End Get
@@ -165,7 +165,7 @@ Namespace Grasshopper.Rhinoceros.Render
       ''' <summary>
       ''' Gets or sets the un-rotated offset vector.
       ''' </summary>
-      Public Property Offset() As Rhino.Geometry.Vector3d?
+      Public Property UVWOffset() As Rhino.Geometry.Vector3d?
         Get
           Return _Offset
         End Get
@@ -179,7 +179,7 @@ Namespace Grasshopper.Rhinoceros.Render
       ''' <summary>
       ''' Gets or sets the repeat.
       ''' </summary>
-      Public Property Repeat() As Rhino.Geometry.Vector3d?
+      Public Property UVWRepeat() As Rhino.Geometry.Vector3d?
         Get
           Return _Repeat
         End Get
@@ -214,11 +214,11 @@ Namespace Grasshopper.Rhinoceros.Render
                comparer.GetHashCode(Projection) Xor
                comparer.GetHashCode(TextureSpace) Xor
                comparer.GetHashCode(Capped) Xor
-               comparer.GetHashCode(Position) Xor
-               comparer.GetHashCode(Rotation) Xor
-               comparer.GetHashCode(Size) Xor
-               comparer.GetHashCode(Offset) Xor
-               comparer.GetHashCode(Repeat) Xor
+               comparer.GetHashCode(XYZOffset) Xor
+               comparer.GetHashCode(XYZRotation) Xor
+               comparer.GetHashCode(XYZSize) Xor
+               comparer.GetHashCode(UVWOffset) Xor
+               comparer.GetHashCode(UVWRepeat) Xor
                comparer.GetHashCode(UVWRotation)
       End Function
 
@@ -313,10 +313,10 @@ Namespace Grasshopper.Rhinoceros.Render
       Friend Overloads Function Equivalents(other As Attributes, comparer As IEquivalenceComparer) As Boolean
         ' The composed transforms are compared, not each vector. Different component sets that
         ' build the same matrix within tolerance therefore count as equal.
-        Dim otherOffsetRepeatRotUVW As Transform? = CreateTransform(other.Offset, other.Repeat, other.UVWRotation)
-        Dim offsetRepeatRotUVW As Transform? = CreateTransform(Offset, Repeat, UVWRotation)
-        Dim otherPositionSizeRotation As Transform? = CreateTransform(other.Position, other.Size, other.Rotation)
-        Dim positionSizeRotation As Transform? = CreateTransform(Position, Size, Rotation)
+        Dim otherOffsetRepeatRotUVW As Transform? = CreateTransform(other.UVWOffset, other.UVWRepeat, other.UVWRotation)
+        Dim offsetRepeatRotUVW As Transform? = CreateTransform(UVWOffset, UVWRepeat, UVWRotation)
+        Dim otherPositionSizeRotation As Transform? = CreateTransform(other.XYZOffset, other.XYZSize, other.XYZRotation)
+        Dim positionSizeRotation As Transform? = CreateTransform(XYZOffset, XYZSize, XYZRotation)
         ' A Nothing MappingType makes this comparison Nothing, which If treats as False, so an
         ' unset type is compared by placement. Mesh mappings compare the mesh instead of Position,
         ' Size and Rotation.
@@ -421,11 +421,11 @@ Namespace Grasshopper.Rhinoceros.Render
           .Capped = textureMapping.Capped,
           .Projection = textureMapping.Projection,
           .TextureSpace = textureMapping.TextureSpace,
-          .Position = mappingPosition,
-          .Size = mappingSize,
-          .Rotation = mappingRotation,
-          .Offset = mappingOffset,
-          .Repeat = mappingRepeat,
+          .XYZOffset = mappingPosition,
+          .XYZSize = mappingSize,
+          .XYZRotation = mappingRotation,
+          .UVWOffset = mappingOffset,
+          .UVWRepeat = mappingRepeat,
           .UVWRotation = mappingUVWRotation
         }
 
@@ -449,9 +449,9 @@ Namespace Grasshopper.Rhinoceros.Render
         ' An index outside 0 to 2 is ignored. A missing rotation starts from zero, so setting one
         ' angle leaves the other two at 0.
         If index >= 0 AndAlso index <= 2 Then
-          Dim angles As Rhino.Geometry.Vector3d = If(Me.Rotation.HasValue, Me.Rotation.Value, Vector3d.Zero)
+          Dim angles As Rhino.Geometry.Vector3d = If(Me.XYZRotation.HasValue, Me.XYZRotation.Value, Vector3d.Zero)
           angles(index) = r
-          Me.Rotation = angles
+          Me.XYZRotation = angles
         End If
       End Sub
 
@@ -481,11 +481,11 @@ Namespace Grasshopper.Rhinoceros.Render
         ModelData.Write(writer, "TextureSpace", TextureSpace)
         ModelData.Write(writer, "Capped", Capped)
         WriteGeometry(writer, "Geometry", Geometry)
-        ModelData.Write(writer, "Position", Position)
-        ModelData.Write(writer, "Rotation", Rotation)
-        ModelData.Write(writer, "Size", Size)
-        ModelData.Write(writer, "Offset", Offset)
-        ModelData.Write(writer, "Repeat", Repeat)
+        ModelData.Write(writer, "Position", XYZOffset)
+        ModelData.Write(writer, "Rotation", XYZRotation)
+        ModelData.Write(writer, "Size", XYZSize)
+        ModelData.Write(writer, "Offset", UVWOffset)
+        ModelData.Write(writer, "Repeat", UVWRepeat)
         ModelData.Write(writer, "UVWRotation", UVWRotation)
 
         Return True
@@ -504,11 +504,11 @@ Namespace Grasshopper.Rhinoceros.Render
         ModelData.Read(reader, "TextureSpace", TextureSpace)
         ModelData.Read(reader, "Capped", Capped)
         ReadGeometry(reader, "Geometry", Geometry)
-        ModelData.Read(reader, "Position", Position)
-        ModelData.Read(reader, "Rotation", Rotation)
-        ModelData.Read(reader, "Size", Size)
-        ModelData.Read(reader, "Offset", Offset)
-        ModelData.Read(reader, "Repeat", Repeat)
+        ModelData.Read(reader, "Position", XYZOffset)
+        ModelData.Read(reader, "Rotation", XYZRotation)
+        ModelData.Read(reader, "Size", XYZSize)
+        ModelData.Read(reader, "Offset", UVWOffset)
+        ModelData.Read(reader, "Repeat", UVWRepeat)
         ModelData.Read(reader, "UVWRotation", UVWRotation)
 
         Return True
@@ -621,45 +621,45 @@ Namespace Grasshopper.Rhinoceros.Render
     ''' <summary>
     ''' Gets the position of the texture mapping.
     ''' </summary>
-    Public Overloads ReadOnly Property Position() As Rhino.Geometry.Vector3d?
+    Public Overloads ReadOnly Property XYZOffset() As Rhino.Geometry.Vector3d?
       Get
-        Return Attribs.Position
+        Return Attribs.XYZOffset
       End Get
     End Property
 
     ''' <summary>
     ''' Gets the rotation of the texture mapping.
     ''' </summary>
-    Public Overloads ReadOnly Property Rotation() As Rhino.Geometry.Vector3d?
+    Public Overloads ReadOnly Property XYZRotation() As Rhino.Geometry.Vector3d?
       Get
-        Return Attribs.Rotation
+        Return Attribs.XYZRotation
       End Get
     End Property
 
     ''' <summary>
     ''' Gets the size of the texture mapping geometry.
     ''' </summary>
-    Public Overloads ReadOnly Property Size() As Rhino.Geometry.Vector3d?
+    Public Overloads ReadOnly Property XYZSize() As Rhino.Geometry.Vector3d?
       Get
-        Return Attribs.Size
+        Return Attribs.XYZSize
       End Get
     End Property
 
     ''' <summary>
     ''' Gets the un-rotated offset vector.
     ''' </summary>
-    Public Overloads ReadOnly Property Offset() As Rhino.Geometry.Vector3d?
+    Public Overloads ReadOnly Property UVWOffset() As Rhino.Geometry.Vector3d?
       Get
-        Return Attribs.Offset
+        Return Attribs.UVWOffset
       End Get
     End Property
 
     ''' <summary>
     ''' Gets the repeat.
     ''' </summary>
-    Public Overloads ReadOnly Property Repeat() As Rhino.Geometry.Vector3d?
+    Public Overloads ReadOnly Property UVWRepeat() As Rhino.Geometry.Vector3d?
       Get
-        Return Attribs.Repeat
+        Return Attribs.UVWRepeat
       End Get
     End Property
 
@@ -680,9 +680,9 @@ Namespace Grasshopper.Rhinoceros.Render
     ''' </summary>
     Public ReadOnly Property Geometry As Object
       Get
-        Dim translation As Vector3d = If(Me.Position, Vector3d.Zero)
-        Dim angles As Vector3d = If(Me.Rotation, Vector3d.Zero)
-        Dim scale As Vector3d = If(Me.Size, New Vector3d(1, 1, 1))
+        Dim translation As Vector3d = If(Me.XYZOffset, Vector3d.Zero)
+        Dim angles As Vector3d = If(Me.XYZRotation, Vector3d.Zero)
+        Dim scale As Vector3d = If(Me.XYZSize, New Vector3d(1, 1, 1))
 
         ' Check sizes so that we don't get NANs
         scale.X = CheckSize(scale.X)
@@ -1066,11 +1066,11 @@ Namespace Grasshopper.Rhinoceros.Render
             Me.LocalTransform.Value.TryGetInverse(inverseTransform)
           End If
 
-          Dim meshPosition As Vector3d = If(Me.Position, Vector3d.Zero)
-          Dim meshSize As Vector3d = If(Me.Size, New Vector3d(1, 1, 1))
+          Dim meshPosition As Vector3d = If(Me.XYZOffset, Vector3d.Zero)
+          Dim meshSize As Vector3d = If(Me.XYZSize, New Vector3d(1, 1, 1))
           ' Multiply applies its right operand first: the local transform is undone, then the
           ' placement is applied.
-          Dim xf As Rhino.Geometry.Transform = Rhino.Geometry.Transform.Multiply(Rhino.Geometry.Transform.TextureMapping(meshPosition, meshSize, If(Me.Rotation, Vector3d.Zero)), inverseTransform)
+          Dim xf As Rhino.Geometry.Transform = Rhino.Geometry.Transform.Multiply(Rhino.Geometry.Transform.TextureMapping(meshPosition, meshSize, If(Me.XYZRotation, Vector3d.Zero)), inverseTransform)
           customMesh.Transform(xf)
           result = TextureMapping.CreateCustomMeshMapping(If(customMesh, New Rhino.Geometry.Mesh()))
         Case Else
@@ -1088,8 +1088,8 @@ Namespace Grasshopper.Rhinoceros.Render
 
       ' Repeat is floored like the sizes and loses its sign: -2 becomes 2 and 0 becomes 0.001. A
       ' missing repeat means 1 on every axis.
-      If Repeat.HasValue Then
-        repeatScale = Repeat.Value
+      If UVWRepeat.HasValue Then
+        repeatScale = UVWRepeat.Value
         repeatScale.X = CheckSize(repeatScale.X)
         repeatScale.Y = CheckSize(repeatScale.Y)
         repeatScale.Z = CheckSize(repeatScale.Z)
@@ -1097,10 +1097,10 @@ Namespace Grasshopper.Rhinoceros.Render
         repeatScale = New Vector3d(1, 1, 1)
       End If
 
-      result.UvwTransform = Rhino.Geometry.Transform.TextureMapping(If(Offset, Vector3d.Zero), repeatScale, If(UVWRotation, Vector3d.Zero))
+      result.UvwTransform = Rhino.Geometry.Transform.TextureMapping(If(UVWOffset, Vector3d.Zero), repeatScale, If(UVWRotation, Vector3d.Zero))
 
-      If Size.HasValue Then
-        scale = Size.Value
+      If XYZSize.HasValue Then
+        scale = XYZSize.Value
       Else
         scale = New Vector3d(1, 1, 1)
       End If
@@ -1114,7 +1114,7 @@ Namespace Grasshopper.Rhinoceros.Render
       End If
 
       ' xform is applied before the placement.
-      positionSizeRotation = Rhino.Geometry.Transform.Multiply(Rhino.Geometry.Transform.TextureMapping(If(Position, Vector3d.Zero), scale, If(Rotation, Vector3d.Zero)), xform)
+      positionSizeRotation = Rhino.Geometry.Transform.Multiply(Rhino.Geometry.Transform.TextureMapping(If(XYZOffset, Vector3d.Zero), scale, If(XYZRotation, Vector3d.Zero)), xform)
       result.PrimitiveTransform = positionSizeRotation
       Return result
     End Function

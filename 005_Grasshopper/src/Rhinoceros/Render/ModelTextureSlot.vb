@@ -336,7 +336,7 @@ Namespace Grasshopper.Rhinoceros.Render
     ''' <summary>
     ''' Unset members leave the matching part of the content untouched.
     ''' </summary>
-    Friend Sub ApplyToChildSlot(ByVal content As RenderContent, ByVal slotName As String, ByVal slotType As SlotType)
+    Friend Sub ApplyToChildSlot(ByVal content As RenderContent, ByVal slotName As String, Optional ByVal slotType As SlotType = SlotType.Color)
       If content Is Nothing Then Return
 
       Select Case slotType

@@ -50,8 +50,8 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
     }
 
     /// <summary>
-    /// The framework assemblies of the running runtime, the code's references and the libraries
-    /// of its restored packages.
+    /// The framework assemblies of the running runtime, the code's references, the platforms'
+    /// references and the libraries of its restored packages.
     /// </summary>
     protected IEnumerable<CompileReference> GetCompileReferences(BuildContext context)
     {
@@ -65,6 +65,10 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
       }
 
       foreach (var reference in References.GetReferences(context.TargetFramework))
+        yield return reference;
+
+      // A script compiles against the platforms' API, as libraries do.
+      foreach (var reference in RhinoCode.Platforms.GetReferences(context.TargetFramework))
         yield return reference;
 
       var packages = QueryPackages(context);

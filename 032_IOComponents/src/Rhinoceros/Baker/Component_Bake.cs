@@ -198,15 +198,15 @@ namespace IOComponents.Rhinoceros.Baker
         {
             switch (content)
             {
-                case GH_ModelObject _: return ContentType.Objects;
-                case GH_ModelInstanceDefinition _: return ContentType.InstanceDefinitions;
-                case GH_ModelDimensionStyle _: return ContentType.DimensionStyles;
-                case GH_ModelLayer _: return ContentType.Layers;
-                case GH_ModelLinetype _: return ContentType.Linetypes;
-                case GH_ModelHatchPattern _: return ContentType.HatchPatterns;
-                case GH_ModelRenderMaterial _: return ContentType.RenderMaterials;
-                case GH_ModelStandardViewport _: return content.ContentId == null ? ContentType.None : ContentType.Viewports;
-                case GH_ModelPageViewport _: return ContentType.Layouts;
+                case ModelObject _: return ContentType.Objects;
+                case ModelInstanceDefinition _: return ContentType.InstanceDefinitions;
+                case ModelAnnotationStyle _: return ContentType.DimensionStyles;
+                case ModelLayer _: return ContentType.Layers;
+                case ModelLinetype _: return ContentType.Linetypes;
+                case ModelHatchPattern _: return ContentType.HatchPatterns;
+                case ModelRenderMaterial _: return ContentType.RenderMaterials;
+                case ModelStandardViewport _: return content.ContentId == null ? ContentType.None : ContentType.Viewports;
+                case ModelPageViewport _: return ContentType.Layouts;
                 default: return ContentType.None;
             }
         }
@@ -311,7 +311,7 @@ namespace IOComponents.Rhinoceros.Baker
             _ActiveObjectMap = PushContentContext.CreateObjectMap();
         }
 
-        private IDictionary<IGH_ModelContent, string> _ActiveObjectMap;
+        private IDictionary<(string ContentId, IGH_ModelContent), string> _ActiveObjectMap;
 
         (RhinoDoc Document, Boolean Enabled)? Redraw;
 
@@ -374,7 +374,7 @@ namespace IOComponents.Rhinoceros.Baker
                                     // object instead of adding a new one.
                                     var bookmark = stream != null && type == ContentType.Objects && sourceId < stream.Count ? ((RhinoObject)stream[sourceId]).Id : Guid.Empty;
 
-                                    var context = ((PushContentContext)(result == true ? Permissions : PushContentPermissions.Find)).Content(_ActiveObjectMap, Source, Mode == TrackingMode.Update ? root.TrakingId : null, authority, document, new ObjectAttributes { ObjectId = Mode == TrackingMode.Update ? bookmark : Guid.Empty });
+                                    var context = ((PushContentContext)(result == true ? Permissions : PushContentPermissions.Find)).Content(_ActiveObjectMap, Source, Mode == TrackingMode.Update ? ModelContentEnabler.TrackInfo.Parse(root.TrakingId) : ModelContentEnabler.TrackInfo.Empty, authority, document, new ObjectAttributes { ObjectId = Mode == TrackingMode.Update ? bookmark : Guid.Empty });
                                     if (item.PushContent(context, out var runtimeId))
                                     {
                                         var id = new ModelContentId(context.Target, Guid.Parse(runtimeId));
@@ -382,7 +382,7 @@ namespace IOComponents.Rhinoceros.Baker
                                         // end-of-solution purge keeps it.
                                         if (item.ContentId == null)
                                             KeepAliveContent(document, id.ContentId);
-                                        item = item.PullReference(id);
+                                        item = item.PullContent(id);
                                         if (result == true && type == ContentType.Objects && meshingParams != null)
                                             document.Objects.Find(id.ContentId).CreateMeshes(MeshType.Render, meshingParams, false);
                                     }
@@ -568,11 +568,11 @@ namespace IOComponents.Rhinoceros.Baker
                     Document.RenderMaterials.Remove(renderContent);
 
             foreach (var bundle in data)
-                foreach (var renderContent in bundle[(Int32)ContentType.Environments].Values.SelectMany(x => x.OfType<RenderEnvironment>()).OrderBy(x => x.UseCount()).Where(x => x.UseCount() <= 0 && !x.IsReference() && !active.Contains(x.Id)))
+                foreach (var renderContent in bundle[(Int32)ContentType.RenderEnvironments].Values.SelectMany(x => x.OfType<RenderEnvironment>()).OrderBy(x => x.UseCount()).Where(x => x.UseCount() <= 0 && !x.IsReference() && !active.Contains(x.Id)))
                     Document.RenderEnvironments.Remove(renderContent);
 
             foreach (var bundle in data)
-                foreach (var renderContent in bundle[(Int32)ContentType.Textures].Values.SelectMany(x => x.OfType<RenderTexture>()).OrderBy(x => x.UseCount()).Where(x => x.UseCount() <= 0 && !x.IsReference() && !active.Contains(x.Id)))
+                foreach (var renderContent in bundle[(Int32)ContentType.RenderTextures].Values.SelectMany(x => x.OfType<RenderTexture>()).OrderBy(x => x.UseCount()).Where(x => x.UseCount() <= 0 && !x.IsReference() && !active.Contains(x.Id)))
                     Document.RenderTextures.Remove(renderContent);
 
             // Views and layouts are closed instead of deleted, unless their main viewport id was

@@ -73,7 +73,7 @@ namespace IOComponents.Rhinoceros.Objects
       var objects = (modelObject.Explode(Recursive) ?? Array.Empty<ModelObject>()).ToList();
       if(objects.Count == 0)
       {
-        string reason = modelObject.IsValidWhyNot;
+        string reason = ((Grasshopper.Kernel.Types.IGH_Goo)modelObject).IsValidWhyNot;
         // An empty explode is only warned about when the object reports a reason; an empty result
         // from a valid object stays silent.
         if(!(reason is null) && reason != string.Empty)

@@ -107,10 +107,10 @@ namespace IOComponents.Rhinoceros.Query
 
       switch (e.EventType)
       {
-        case ComponentTableEventType.Added:
-        case ComponentTableEventType.Deleted:
-        case ComponentTableEventType.Modified:
-        case ComponentTableEventType.Undeleted:
+        case DimStyleTableEventType.Added:
+        case DimStyleTableEventType.Deleted:
+        case DimStyleTableEventType.Modified:
+        case DimStyleTableEventType.Undeleted:
           break;
         default:
           return;

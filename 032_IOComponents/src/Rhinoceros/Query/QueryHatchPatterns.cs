@@ -137,10 +137,10 @@ namespace IOComponents.Rhinoceros.Query
 
       switch (e.EventType)
       {
-        case ComponentTableEventType.Added:
-        case ComponentTableEventType.Deleted:
-        case ComponentTableEventType.Modified:
-        case ComponentTableEventType.Undeleted:
+        case HatchPatternTableEventType.Added:
+        case HatchPatternTableEventType.Deleted:
+        case HatchPatternTableEventType.Modified:
+        case HatchPatternTableEventType.Undeleted:
           break;
         default:
           return;

@@ -107,10 +107,10 @@ namespace IOComponents.Rhinoceros.Query
 
       switch (e.EventType)
       {
-        case ComponentTableEventType.Added:
-        case ComponentTableEventType.Deleted:
-        case ComponentTableEventType.Modified:
-        case ComponentTableEventType.Undeleted:
+        case SectionStyleTableEventType.Added:
+        case SectionStyleTableEventType.Deleted:
+        case SectionStyleTableEventType.Modified:
+        case SectionStyleTableEventType.Undeleted:
           break;
         default:
           return;

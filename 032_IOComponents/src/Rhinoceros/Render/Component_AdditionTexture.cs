@@ -131,8 +131,8 @@ namespace IOComponents.Rhinoceros.Render
           att.RenderTexture = rt;
         }
         //finally, set the inputs
-        if (colorOne != null) colorOne.ApplyToChildSlot(att.RenderTexture, "color-one", slotFlavor: SlotType.Projection);
-        if (colorTwo != null) colorTwo.ApplyToChildSlot(att.RenderTexture, "color-two", slotFlavor: SlotType.Projection);
+        if (colorOne != null) colorOne.ApplyToChildSlot(att.RenderTexture, "color-one", slotType: SlotType.Color);
+        if (colorTwo != null) colorTwo.ApplyToChildSlot(att.RenderTexture, "color-two", slotType: SlotType.Color);
         if (superSample.HasValue) att.RenderTexture.Fields.Set("super-sample", superSample.Value);
         if (swapColors.HasValue) att.RenderTexture.Fields.Set("swap-colors", swapColors.Value);
 

@@ -117,7 +117,7 @@ namespace IOComponents.Rhinoceros.Render
                 // Applied as a child slot of the blend material; an unset amount leaves the
                 // current slot as it is.
                 if (blendAmount is not null)
-                    blendAmount.ApplyToChildSlot(attributes.RenderMaterial, "mix-amount", SlotType.Custom);
+                    blendAmount.ApplyToChildSlot(attributes.RenderMaterial, "mix-amount", SlotType.Number);
 
                 // Rebuilds the model material from the edited attributes; the outputs below read
                 // from this result.

@@ -105,8 +105,8 @@ namespace IOComponents.Rhinoceros.Render
 
         // Colour slots are applied only when given. A null slot leaves the existing child content
         // in place.
-        colorOne?.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Bitmap);
-        colorTwo?.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Bitmap);
+        colorOne?.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Color);
+        colorTwo?.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Color);
 
         if (superSample.HasValue)
           attributes.RenderTexture.Fields.Set("super-sample", superSample.Value);

@@ -204,14 +204,14 @@ namespace IOComponents.Rhinoceros.Render
                 if (ior is not null)
                     attributes.RenderMaterial?.Fields.Set("ior", Rhino.RhinoMath.Clamp((double)ior, 0, 100));
 
-                // Bump and environment slots hand their colour, texture, enabled and amount
-                // handling to ApplyToChildSlot, with the custom slot type, instead of setting
-                // fields here.
+                // Bump and environment slots hand their texture, enabled and amount handling to
+                // ApplyToChildSlot, with no value field of their own, instead of setting fields
+                // here.
                 if (bump is not null)
-                    bump.ApplyToChildSlot(attributes.RenderMaterial, "bump-texture", SlotType.Custom);
+                    bump.ApplyToChildSlot(attributes.RenderMaterial, "bump-texture", SlotType.None);
 
                 if (environment is not null)
-                    environment.ApplyToChildSlot(attributes.RenderMaterial, "environment-texture", SlotType.Custom);
+                    environment.ApplyToChildSlot(attributes.RenderMaterial, "environment-texture", SlotType.None);
 
                 if (polish is not null)
                     attributes.RenderMaterial?.Fields.Set("polish-amount", Rhino.RhinoMath.Clamp((double)polish, 0, 1));

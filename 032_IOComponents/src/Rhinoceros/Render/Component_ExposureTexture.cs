@@ -2,6 +2,7 @@ using Grasshopper;
 using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
 using Grasshopper.Kernel.Types;
+using Grasshopper.Rhinoceros;
 using Grasshopper.Rhinoceros.Render;
 using Grasshopper.Rhinoceros.Render.Params;
 using Rhino;
@@ -190,7 +191,7 @@ namespace IOComponents.Rhinoceros.Render
       )
       {
         // The source is converted without a document.
-        var rhinoTexture = texture?.ToRenderTexture(doc: default);
+        var rhinoTexture = texture?.ToRenderTexture(document: default);
 
         // Starts from the first input's attributes when it is present, so unset fields keep their
         // existing values.

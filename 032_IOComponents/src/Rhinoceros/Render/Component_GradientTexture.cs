@@ -247,11 +247,11 @@ namespace IOComponents.Rhinoceros.Render
         {
           // Colours go into child slots, not plain fields, so each one can hold a colour or a
           // bitmap texture.
-          updateColorOne.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Bitmap);
+          updateColorOne.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Color);
         }
         if (updateColorTwo != null)
         {
-          updateColorTwo.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Bitmap);
+          updateColorTwo.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Color);
         }
         if (updateSuperSample != null)
         {

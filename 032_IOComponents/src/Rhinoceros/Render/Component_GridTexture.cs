@@ -238,8 +238,8 @@ namespace IOComponents.Rhinoceros.Render
         }
 
         //// ... and apply our values.
-        if (slot1 != null) slot1.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Texture);
-        if (slot2 != null) slot2.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Texture);
+        if (slot1 != null) slot1.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Color);
+        if (slot2 != null) slot2.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Color);
         if (superSample.HasValue)
         {
           attributes.RenderTexture.Fields.Set("super-sample", superSample.Value);

@@ -141,12 +141,12 @@ namespace IOComponents.Rhinoceros.Render
         if (colour1 is object)
         {
           // Colour slots are applied only when supplied, so an existing slot is kept otherwise.
-          colour1.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Texture);
+          colour1.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Color);
         }
 
         if (colour2 is object)
         {
-          colour2.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Texture);
+          colour2.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Color);
         }
 
         // Texture fields ---------------------------------------------------

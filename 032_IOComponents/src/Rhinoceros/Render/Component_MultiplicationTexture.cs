@@ -115,12 +115,12 @@ namespace IOComponents.Rhinoceros.Render
                 {
                     // Each slot is written only when its input is given, so the other slot keeps
                     // its current colour or child texture.
-                    color1.ApplyToChildSlot(att.RenderTexture, "color-one", SlotType.RenderMesh);
+                    color1.ApplyToChildSlot(att.RenderTexture, "color-one", SlotType.Color);
                 }
                 // Color 2
                 if (color2 is object)
                 {
-                    color2.ApplyToChildSlot(att.RenderTexture, "color-two", SlotType.RenderMesh);
+                    color2.ApplyToChildSlot(att.RenderTexture, "color-two", SlotType.Color);
                 }
                 // Swap colour
                 if (swapColor.HasValue)

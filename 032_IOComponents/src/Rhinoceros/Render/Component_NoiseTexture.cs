@@ -440,8 +440,8 @@ namespace IOComponents.Rhinoceros.Render
 
           // Colour slots are applied as child slots by their field names; these names must match
           // the ones read back by GetTextureSlot in the outputs.
-          if (colorOne != null) colorOne.ApplyToChildSlot(attrs.RenderTexture, "color-one", SlotType.AmbientColor);
-          if (colorTwo != null) colorTwo.ApplyToChildSlot(attrs.RenderTexture, "color-two", SlotType.AmbientColor);
+          if (colorOne != null) colorOne.ApplyToChildSlot(attrs.RenderTexture, "color-one", SlotType.Color);
+          if (colorTwo != null) colorTwo.ApplyToChildSlot(attrs.RenderTexture, "color-two", SlotType.Color);
           if (superSample != null) attrs.RenderTexture.Fields.Set("super-sample", superSample.Value);
           if (swapColors != null) attrs.RenderTexture.Fields.Set("swap-colors", swapColors.Value);
           if (noiseType != null) attrs.RenderTexture.Fields.Set("noise-type", NoiseTypeToString(noiseType.Value));

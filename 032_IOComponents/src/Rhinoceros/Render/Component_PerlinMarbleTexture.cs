@@ -313,9 +313,9 @@ namespace IOComponents.Rhinoceros.Render
 
                 // A colour slot can hold a colour or a child texture, so it is applied as a child
                 // slot and not as a plain field.
-                if (color1 != null) color1.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Texture);
+                if (color1 != null) color1.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Color);
                 
-                if (color2 != null) color2.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Texture);
+                if (color2 != null) color2.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Color);
                 
                 // Field names must match the ones the Perlin marble content defines. A misspelt
                 // name is not caught here.

@@ -5,6 +5,7 @@ namespace IOComponents.Rhinoceros.Render;
 using System;
 using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
+using Grasshopper.Rhinoceros;
 using Grasshopper.Rhinoceros.Render;
 using Grasshopper.Rhinoceros.Render.Params;
 

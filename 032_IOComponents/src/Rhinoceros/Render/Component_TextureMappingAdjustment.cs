@@ -425,7 +425,7 @@ namespace IOComponents.Rhinoceros.Render
 				{
 					// Textures without the local mapping style are warned about and left
 					// unmodified. The texture is still rebuilt and output below.
-					if (!renderTexture.Styles.HasFlag(RenderContentStyles.LocalMappingProperty))
+					if (!renderTexture.Styles.HasFlag(RenderContentStyles.LocalTextureMapping))
 					{
 						AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, $"Input texture does not support local mapping modifications.");
 					}

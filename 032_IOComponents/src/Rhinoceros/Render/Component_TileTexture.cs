@@ -165,8 +165,8 @@ namespace IOComponents.Rhinoceros.Render
           attributes.RenderTexture = content;
         }
 
-        if (null != color_one) color_one.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Texture);
-        if (null != color_two) color_two.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Texture);
+        if (null != color_one) color_one.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Color);
+        if (null != color_two) color_two.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Color);
 
         // Fields?.Set skips the write silently when the content has no field collection; the later
         // Fields.Set calls assume it exists.

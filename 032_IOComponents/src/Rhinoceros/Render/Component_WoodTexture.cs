@@ -149,8 +149,8 @@ namespace IOComponents.Rhinoceros.Render
 
                 // Slots are applied to the child slots by these names; a null slot input leaves
                 // that colour untouched.
-                inputColor1?.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Texture);
-                inputColour2?.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Texture);
+                inputColor1?.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Color);
+                inputColour2?.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Color);
                 if (inputColourSwap is not null) attributes.RenderTexture.Fields?.Set("swap-colors", inputColourSwap.Value);
                 if (inputSuperSample is not null) attributes.RenderTexture.Fields?.Set("super-sample", inputSuperSample.Value);
                 // Out-of-range values are clamped rather than rejected: grain thickness and blur

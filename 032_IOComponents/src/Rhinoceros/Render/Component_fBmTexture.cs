@@ -2,6 +2,7 @@ using Grasshopper;
 using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
 using Grasshopper.Kernel.Types;
+using Grasshopper.Rhinoceros;
 using Grasshopper.Rhinoceros.Render;
 using Grasshopper.Rhinoceros.Render.Params;
 using Rhino;
@@ -259,8 +260,8 @@ namespace IOComponents.Rhinoceros.Render
 
         // A colour slot is applied only when given, so leaving C1 or C2 empty keeps the current
         // child slot.
-        colourOne?.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Texture);
-        colourTwo?.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Texture);
+        colourOne?.ApplyToChildSlot(attributes.RenderTexture, "color-one", SlotType.Color);
+        colourTwo?.ApplyToChildSlot(attributes.RenderTexture, "color-two", SlotType.Color);
 
         // The booleans are nullable, so only a supplied true or false overwrites the stored field.
         if (superSample.HasValue)

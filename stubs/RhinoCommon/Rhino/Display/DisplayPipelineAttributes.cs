@@ -139,5 +139,9 @@ namespace Rhino.Display
     public bool FrontOverrideObjectColor { get; set; }
     public Color FrontDiffuse { get; set; } = Color.White;
     public bool BakeTextures { get; set; } = true;
+    public double FrontMaterialShine { get; set; }
+    public double BackMaterialShine { get; set; }
+    public double FrontMaterialTransparency { get; set; }
+    public double BackMaterialTransparency { get; set; }
   }
 }

@@ -26,6 +26,7 @@ namespace Rhino.Display
     public void Redraw() { }
     /// <summary>A short message over the view: here it goes to the command line.</summary>
     public void ShowToast(string message) { RhinoApp.WriteLine(message); }
+    public void ShowToast(string message, int durationSeconds) { ShowToast(message); }
     /// <summary>Closes the view: it leaves its document's view table.</summary>
     public bool Close() { return Document != null && Document.Views.Remove(this); }
     static bool s_enable_drawing = true;
@@ -50,9 +51,16 @@ namespace Rhino.Display
     internal static void RaiseDestroy(RhinoView view) { Destroy?.Invoke(view, new ViewEventArgs(view)); }
     internal static void RaiseRename(RhinoView view) { Rename?.Invoke(view, new ViewEventArgs(view)); }
     internal static void RaiseModified(RhinoView view) { Modified?.Invoke(view, new ViewEventArgs(view)); }
-    /// <summary>Views draw nothing, so there is no picture.</summary>
-    public System.Drawing.Bitmap CaptureToBitmap() { return null; }
-    public System.Drawing.Bitmap CaptureToBitmap(System.Drawing.Size size) { return null; }
+    /// <summary>Redraws the view into a picture of its size: the draw pass runs (analysis modes draw their objects), and the picture holds the background only, as views draw nothing here.</summary>
+    public System.Drawing.Bitmap CaptureToBitmap() { return CaptureToBitmap(MainViewport.Size); }
+    public System.Drawing.Bitmap CaptureToBitmap(System.Drawing.Size size)
+    {
+      if (size.Width <= 0 || size.Height <= 0) return null;
+      VisualAnalysisMode.DrawAnalysisModes(Document, new DisplayPipeline());
+      var bitmap = new System.Drawing.Bitmap(size.Width, size.Height, System.Drawing.Imaging.PixelFormat.Format32bppArgb);
+      using (var g = System.Drawing.Graphics.FromImage(bitmap)) g.Clear(System.Drawing.Color.White);
+      return bitmap;
+    }
     public override string ToString() { return MainViewport.Name; }
   }
 }

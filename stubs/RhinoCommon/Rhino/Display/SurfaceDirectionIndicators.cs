@@ -6,5 +6,6 @@ namespace Rhino.Display
     public SurfaceDirectionIndicators(Geometry.Surface surface, Geometry.Point2d uv) { Surface = surface; Parameter = uv; }
     public Geometry.Surface Surface { get; }
     public Geometry.Point2d Parameter { get; }
+    public bool IsValid => Surface != null && Parameter.IsValid;
   }
 }

@@ -39,6 +39,8 @@ namespace Rhino.Display
     public static System.Drawing.Bitmap CaptureToBitmap(ViewCaptureSettings settings) { return null; }
     /// <summary>Sends the pages to the printer; this host drives no printer, so nothing is sent.</summary>
     public static bool SendToPrinter(string printerName, ViewCaptureSettings[] settings) { return false; }
+    /// <summary>No printer is attached: nothing is sent.</summary>
+    public static bool SendToPrinter(string printerName, ViewCaptureSettings[] settings, int copies, string printToFilePath) { return false; }
     public static XmlDocument CaptureToSvg(ViewCaptureSettings settings)
     {
       if (settings == null || settings.Document == null) return null;

@@ -81,6 +81,25 @@ namespace Rhino.Display
 
     public void SetModelScaleToFit(bool promptOnChange) { m_scale_to_fit = true; }
 
+    public enum ViewAreaMapping { View, Extents, Window }
+    /// <summary>Which area of the view the page captures.</summary>
+    public ViewAreaMapping ViewArea { get; set; }
+    /// <summary>A page size, an area on it and a viewport are set.</summary>
+    public bool IsValid => m_viewport != null && MediaSize.Width > 0 && MediaSize.Height > 0 && CropRectangle.Width > 0 && CropRectangle.Height > 0;
+    public RhinoViewport GetViewport() { return m_viewport; }
+    /// <summary>The margins: the space between the page edges and the drawn area, in the units.</summary>
+    public bool GetMargins(UnitSystem lengthUnits, out double left, out double top, out double right, out double bottom)
+    {
+      double toUnits = Resolution > 0 ? 25.4 / Resolution * RhinoMath.UnitScale(UnitSystem.Millimeters, lengthUnits) : 0;
+      left = CropRectangle.Left * toUnits;
+      top = CropRectangle.Top * toUnits;
+      right = (MediaSize.Width - CropRectangle.Right) * toUnits;
+      bottom = (MediaSize.Height - CropRectangle.Bottom) * toUnits;
+      return Resolution > 0;
+    }
+    /// <summary>The settings have no native object: a zero pointer.</summary>
+    internal IntPtr ConstPointer() { return IntPtr.Zero; }
+
     /// <summary>The objects the capture draws: visible ones, or only the selected ones when asked.</summary>
     internal List<DocObjects.RhinoObject> ObjectsToDraw()
     {

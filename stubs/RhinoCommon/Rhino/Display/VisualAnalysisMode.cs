@@ -23,10 +23,52 @@ namespace Rhino.Display
     public virtual Guid Id => GetType().GUID;
     public abstract string Name { get; }
     public virtual AnalysisStyle Style => AnalysisStyle.FalseColor;
-    public virtual bool ObjectSupportsAnalysisMode(DocObjects.RhinoObject obj) { return true; }
+    /// <summary>By default curves, breps, extrusions and meshes take a mode; points and SubDs do not.</summary>
+    public virtual bool ObjectSupportsAnalysisMode(DocObjects.RhinoObject obj) { return !(obj is DocObjects.PointObject) && !(obj is DocObjects.SubDObject); }
     public virtual bool ShowIsoCurves => false;
     protected virtual void UpdateVertexColors(DocObjects.RhinoObject obj, Geometry.Mesh[] meshes) { }
-    protected virtual void DrawCurveObject(DocObjects.CurveObject curve, DisplayPipeline pipeline) { }
+    /// <summary>Draws the curve object: by default through DrawNurbsCurve with its NURBS form.</summary>
+    protected virtual void DrawCurveObject(DocObjects.CurveObject curve, DisplayPipeline pipeline)
+    {
+      var nurbs = curve.CurveGeometry?.ToNurbsCurve();
+      if (nurbs != null) DrawNurbsCurve(curve, nurbs, pipeline);
+    }
+    protected virtual void DrawNurbsCurve(DocObjects.RhinoObject obj, Geometry.NurbsCurve curve, DisplayPipeline pipeline) { }
+    protected virtual void DrawExtrusionObject(DocObjects.ExtrusionObject extrusion, DisplayPipeline pipeline) { }
+    protected virtual void DrawSubDObject(DocObjects.SubDObject subd, DisplayPipeline pipeline) { }
+    /// <summary>Lets the mode change the display attributes an object in it is drawn with.</summary>
+    protected virtual void SetUpDisplayAttributes(DocObjects.RhinoObject obj, DisplayPipelineAttributes attributes) { }
+
+    /// <summary>
+    /// The analysis part of a draw pass: each visible object in a mode has the mode set up its
+    /// attributes and draw it. A mode that throws is passed over, and drawing goes on.
+    /// </summary>
+    internal static void DrawAnalysisModes(RhinoDoc doc, DisplayPipeline pipeline)
+    {
+      if (doc == null) return;
+      foreach (var obj in doc.Objects)
+      {
+        if (obj.IsDeleted || obj.IsHidden || !obj.InVisualAnalysisMode()) continue;
+        foreach (var mode in new List<VisualAnalysisMode>(s_modes.Values))
+        {
+          if (!obj.InVisualAnalysisMode(mode)) continue;
+          try
+          {
+            mode.SetUpDisplayAttributes(obj, new DisplayPipelineAttributes());
+            switch (obj)
+            {
+              case DocObjects.CurveObject c: mode.DrawCurveObject(c, pipeline); break;
+              case DocObjects.ExtrusionObject e: mode.DrawExtrusionObject(e, pipeline); break;
+              case DocObjects.SubDObject s: mode.DrawSubDObject(s, pipeline); break;
+              case DocObjects.BrepObject b: mode.DrawBrepObject(b, pipeline); break;
+              case DocObjects.MeshObject m: mode.DrawMeshObject(m, pipeline); break;
+              case DocObjects.PointObject p: mode.DrawPointObject(p, pipeline); break;
+            }
+          }
+          catch (Exception) { }
+        }
+      }
+    }
     protected virtual void DrawMeshObject(DocObjects.MeshObject mesh, DisplayPipeline pipeline) { }
     protected virtual void DrawBrepObject(DocObjects.BrepObject brep, DisplayPipeline pipeline) { }
     protected virtual void DrawPointObject(DocObjects.PointObject point, DisplayPipeline pipeline) { }

@@ -31,6 +31,8 @@ namespace Rhino.DocObjects
     public Guid RenderPlugInId { get; set; }
     public Guid RenderMaterialInstanceId { get; set; }
     public bool IsDefaultMaterial => Index < 0;
+    /// <summary>Number of live objects and layers of its document that use this material.</summary>
+    public int UseCount => Document == null || Index < 0 ? 0 : System.Linq.Enumerable.Count(Document.Objects, o => !o.IsDeleted && o.Attributes.MaterialIndex == Index) + System.Linq.Enumerable.Count(Document.Layers, l => !l.IsDeleted && l.RenderMaterialIndex == Index);
     /// <summary>The render material this material stands for in its document, or null.</summary>
     public Render.RenderMaterial RenderMaterial => Document == null || RenderMaterialInstanceId == Guid.Empty ? null : Render.RenderContent.FromId(Document, RenderMaterialInstanceId) as Render.RenderMaterial;
 

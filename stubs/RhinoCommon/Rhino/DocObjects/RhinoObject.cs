@@ -72,6 +72,8 @@ namespace Rhino.DocObjects
     public override bool IsHidden => m_attributes != null && m_attributes.Mode == ObjectMode.Hidden;
     public override bool IsLocked => m_attributes != null && m_attributes.Mode == ObjectMode.Locked;
     public bool IsNormal => m_attributes == null || m_attributes.Mode == ObjectMode.Normal;
+    /// <summary>Whether the object may be deleted: any live object that is not from a linked file.</summary>
+    public bool IsDeletable => !IsDeleted && !IsReference;
     public bool Visible
     {
       get
@@ -134,6 +136,8 @@ namespace Rhino.DocObjects
 
     readonly HashSet<Guid> m_analysis_modes = new HashSet<Guid>();
     public bool InVisualAnalysisMode() { return m_analysis_modes.Count > 0; }
+    /// <summary>The layer the object is on, in the document.</summary>
+    public Layer ObjectLayer(RhinoDoc doc) { return (doc ?? Document)?.Layers.FindIndex(Attributes.LayerIndex); }
     public bool InVisualAnalysisMode(Display.VisualAnalysisMode mode) { return mode != null && m_analysis_modes.Contains(mode.Id); }
     public bool EnableVisualAnalysisMode(Display.VisualAnalysisMode mode, bool enable)
     {

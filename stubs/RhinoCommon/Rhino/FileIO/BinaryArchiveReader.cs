@@ -20,6 +20,26 @@ namespace Rhino.FileIO
       for (int i = 0; i < ids.Length; i++) ids[i] = ReadGuid();
       return ids;
     }
+    public int[] ReadIntArray()
+    {
+      var values = new int[m_reader.ReadInt32()];
+      for (int i = 0; i < values.Length; i++) values[i] = m_reader.ReadInt32();
+      return values;
+    }
+    /// <summary>A reference to the object of the id in the active document, at the stored component.</summary>
+    public DocObjects.ObjRef ReadObjRef()
+    {
+      var id = ReadGuid();
+      var type = (Geometry.ComponentIndexType)m_reader.ReadInt32();
+      int index = m_reader.ReadInt32();
+      return new DocObjects.ObjRef(RhinoDoc.ActiveDoc, id, new Geometry.ComponentIndex(type, index));
+    }
+    public DocObjects.ObjRef[] ReadObjRefArray()
+    {
+      var refs = new DocObjects.ObjRef[m_reader.ReadInt32()];
+      for (int i = 0; i < refs.Length; i++) refs[i] = ReadObjRef();
+      return refs;
+    }
     public bool ReadErrorOccured => false;
   }
 }

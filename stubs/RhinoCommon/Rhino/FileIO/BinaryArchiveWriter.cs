@@ -25,6 +25,27 @@ namespace Rhino.FileIO
       m_writer.Write(ids.Count);
       foreach (var id in ids) WriteGuid(id);
     }
+    /// <summary>A count, then each value.</summary>
+    public void WriteIntArray(System.Collections.Generic.IEnumerable<int> value)
+    {
+      var values = new System.Collections.Generic.List<int>(value ?? new int[0]);
+      m_writer.Write(values.Count);
+      foreach (var v in values) m_writer.Write(v);
+    }
+    /// <summary>The object's id, then its component's kind and index.</summary>
+    public void WriteObjRef(DocObjects.ObjRef objref)
+    {
+      WriteGuid(objref?.ObjectId ?? System.Guid.Empty);
+      var ci = objref?.GeometryComponentIndex ?? Geometry.ComponentIndex.Unset;
+      m_writer.Write((int)ci.ComponentIndexType);
+      m_writer.Write(ci.Index);
+    }
+    public void WriteObjRefArray(System.Collections.Generic.IEnumerable<DocObjects.ObjRef> objrefs)
+    {
+      var refs = new System.Collections.Generic.List<DocObjects.ObjRef>(objrefs ?? new DocObjects.ObjRef[0]);
+      m_writer.Write(refs.Count);
+      foreach (var r in refs) WriteObjRef(r);
+    }
     public bool WriteErrorOccured => false;
   }
 }

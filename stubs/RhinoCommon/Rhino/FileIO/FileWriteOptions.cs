@@ -12,6 +12,7 @@ namespace Rhino.FileIO
     public RhinoDoc RhinoDoc { get; set; }
     public bool SuppressDialogBoxes { get; set; }
     public bool IncludeRenderMeshes { get; set; } = true;
+    public bool WriteUserData { get; set; } = true;
     public bool IncludeHistory { get; set; } = true;
     public bool IncludePreviewImage { get; set; } = true;
     public int FileVersion { get; set; } = 8;

@@ -13,6 +13,8 @@ namespace Rhino.Geometry
       m_plane = Plane.WorldXY;
       m_dx = new Interval(bbox.Min.X, bbox.Max.X); m_dy = new Interval(bbox.Min.Y, bbox.Max.Y); m_dz = new Interval(bbox.Min.Z, bbox.Max.Z);
     }
+    /// <summary>A box from a bounding box given in the coordinates of the plane.</summary>
+    public Box(Plane basePlane, BoundingBox box) { m_plane = basePlane; m_dx = new Interval(box.Min.X, box.Max.X); m_dy = new Interval(box.Min.Y, box.Max.Y); m_dz = new Interval(box.Min.Z, box.Max.Z); }
     public Box(Plane basePlane, Interval xSize, Interval ySize, Interval zSize) { m_plane = basePlane; m_dx = xSize; m_dy = ySize; m_dz = zSize; }
     public Box(Plane basePlane, System.Collections.Generic.IEnumerable<Point3d> points)
     {

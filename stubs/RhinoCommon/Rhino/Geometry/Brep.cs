@@ -187,6 +187,8 @@ namespace Rhino.Geometry
     }
     /// <summary>A brep from a surface that has a polygon form (plane surfaces, faces, polyline extrusions); null otherwise.</summary>
     public static Brep CreateFromSurface(Surface surface) { return surface?.ToBrep(); }
+    /// <summary>The brep form of a brep, surface or extrusion; null for other geometry.</summary>
+    public static Brep TryConvertBrep(GeometryBase geometry) { return geometry is Brep b ? b : geometry is Surface s ? s.ToBrep() : null; }
 
     public Curve[] DuplicateEdgeCurves() { return EdgeLines().Select(l => (Curve)new LineCurve(l)).ToArray(); }
     public Curve[] DuplicateEdgeCurves(bool nakedOnly)

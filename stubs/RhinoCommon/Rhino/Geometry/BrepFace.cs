@@ -123,6 +123,14 @@ namespace Rhino.Geometry
       get { return m_brep.m_face_colors.TryGetValue(m_index, out var c) ? c : System.Drawing.Color.Empty; }
       set { if (value.IsEmpty) m_brep.m_face_colors.Remove(m_index); else m_brep.m_face_colors[m_index] = value; }
     }
+    /// <summary>Indices of the brep's edges that bound this face.</summary>
+    public int[] AdjacentEdges()
+    {
+      var edges = m_brep.Edges;
+      var result = new List<int>();
+      for (int i = 0; i < edges.Count; i++) if (Array.IndexOf(edges[i].AdjacentFaces(), m_index) >= 0) result.Add(i);
+      return result.ToArray();
+    }
     public Curve OuterLoopCurve => new PolylineCurve(Loop.Concat(new[] { Loop[0] }));
   }
 }

@@ -32,6 +32,23 @@ namespace Rhino.Geometry
       trimParameter = IsReversed() ? length - edgeParameter : edgeParameter;
       return trimParameter >= -RhinoMath.SqrtEpsilon && trimParameter <= length + RhinoMath.SqrtEpsilon;
     }
+    /// <summary>Where the trim lies in the face's (u, v) rectangle: on one of its sides, along a constant u (X) or v (Y), or neither.</summary>
+    public IsoStatus IsoStatus
+    {
+      get
+      {
+        var d = Domain;
+        Point3d a = PointAt(d.T0), b = PointAt(d.T1);
+        Interval u = Face.Domain(0), v = Face.Domain(1);
+        double tol = RhinoMath.SqrtEpsilon * Math.Max(1, Math.Max(u.Length, v.Length));
+        bool near(double x, double y) => Math.Abs(x - y) <= tol;
+        if (near(a.X, b.X))
+          return near(a.X, u.Min) ? IsoStatus.West : near(a.X, u.Max) ? IsoStatus.East : IsoStatus.X;
+        if (near(a.Y, b.Y))
+          return near(a.Y, v.Min) ? IsoStatus.South : near(a.Y, v.Max) ? IsoStatus.North : IsoStatus.Y;
+        return IsoStatus.None;
+      }
+    }
     /// <summary>True when the face loop runs against the direction of the trim's edge.</summary>
     public bool IsReversed()
     {

@@ -144,6 +144,30 @@ namespace Rhino.Geometry
       }
       return true;
     }
+    /// <summary>The largest and smallest distances from one curve to the other, over samples of both taken both ways.</summary>
+    public static bool GetDistancesBetweenCurves(Curve curveA, Curve curveB, double tolerance, out double maxDistance, out double maxDistanceParameterA, out double maxDistanceParameterB, out double minDistance, out double minDistanceParameterA, out double minDistanceParameterB)
+    {
+      maxDistance = maxDistanceParameterA = maxDistanceParameterB = minDistance = minDistanceParameterA = minDistanceParameterB = RhinoMath.UnsetValue;
+      if (curveA == null || curveB == null) return false;
+      double max = -1, min = double.MaxValue;
+      const int n = 64;
+      for (int side = 0; side < 2; side++)
+      {
+        var from = side == 0 ? curveA : curveB; var to = side == 0 ? curveB : curveA;
+        for (int i = 0; i <= n; i++)
+        {
+          double s = from.Domain.ParameterAt((double)i / n);
+          if (!to.ClosestPoint(from.PointAt(s), out double t)) continue;
+          double dist = from.PointAt(s).DistanceTo(to.PointAt(t));
+          double ta = side == 0 ? s : t, tb = side == 0 ? t : s;
+          if (dist > max) { max = dist; maxDistanceParameterA = ta; maxDistanceParameterB = tb; }
+          if (dist < min) { min = dist; minDistanceParameterA = ta; minDistanceParameterB = tb; }
+        }
+      }
+      if (max < 0) return false;
+      maxDistance = max; minDistance = min;
+      return true;
+    }
     public bool ClosestPoint(Point3d testPoint, out double t, double maximumDistance)
     {
       ClosestPoint(testPoint, out t);
@@ -276,6 +300,49 @@ namespace Rhino.Geometry
 
     public virtual bool Reverse() { return false; }
     public Curve DuplicateCurve() { return (Curve)Duplicate(); }
+    /// <summary>A curve's place in a chain: its index in the sorted array and whether it runs backwards there.</summary>
+    public sealed class SortedSegment
+    {
+      internal SortedSegment(int curveId, bool reversed) { CurveId = curveId; Reversed = reversed; }
+      public int CurveId { get; }
+      public bool Reversed { get; }
+    }
+    /// <summary>
+    /// Sorts the curves into chains whose ends meet within the tolerance, each curve taken once and
+    /// turned as needed; false when there is nothing to sort.
+    /// </summary>
+    public static bool SortCurves(Curve[] curves, double tolerance, out IList<IList<SortedSegment>> chains)
+    {
+      chains = new List<IList<SortedSegment>>();
+      if (curves == null || curves.Length == 0) return false;
+      var used = new bool[curves.Length];
+      Point3d End(int i, bool reversed) => reversed ? curves[i].PointAtStart : curves[i].PointAtEnd;
+      Point3d Start(int i, bool reversed) => reversed ? curves[i].PointAtEnd : curves[i].PointAtStart;
+      for (int first = 0; first < curves.Length; first++)
+      {
+        if (used[first] || curves[first] == null) continue;
+        used[first] = true;
+        var chain = new List<SortedSegment> { new SortedSegment(first, false) };
+        // grow at the end, then at the start
+        for (bool grown = true; grown;)
+        {
+          grown = false;
+          var last = chain[chain.Count - 1];
+          var head = chain[0];
+          for (int i = 0; i < curves.Length && !grown; i++)
+          {
+            if (used[i] || curves[i] == null) continue;
+            foreach (bool rev in new[] { false, true })
+            {
+              if (Start(i, rev).DistanceTo(End(last.CurveId, last.Reversed)) <= tolerance) { chain.Add(new SortedSegment(i, rev)); used[i] = grown = true; break; }
+              if (End(i, rev).DistanceTo(Start(head.CurveId, head.Reversed)) <= tolerance) { chain.Insert(0, new SortedSegment(i, rev)); used[i] = grown = true; break; }
+            }
+          }
+        }
+        chains.Add(chain);
+      }
+      return chains.Count > 0;
+    }
     public Curve ProjectToPlane(Plane plane) { return ProjectToPlane(this, plane); }
     /// <summary>This curve refitted with the template's degree, knots and control point count (uniform cubic when subdFriendly),
     /// through this curve's ends; maxDeviation runs from the farthest sample of this curve to the result. Null when the fit fails.</summary>

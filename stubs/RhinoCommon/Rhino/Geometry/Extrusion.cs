@@ -131,6 +131,18 @@ namespace Rhino.Geometry
       return e;
     }
 
+    /// <summary>A cylinder when the profile is a circle about the path and the ends are square to it.</summary>
+    public bool TryGetFiniteCylinder(out Cylinder cylinder, double tolerance)
+    {
+      cylinder = Cylinder.Unset;
+      if (m_profile2d == null || m_length <= 0 || !MiterPlaneNormalAtStart.IsZero || !MiterPlaneNormalAtEnd.IsZero) return false;
+      if (!m_profile2d.TryGetCircle(out Circle c)) return false;
+      var plane = m_frame;
+      plane.Origin = m_frame.PointAt(c.Center.X, c.Center.Y, 0);
+      cylinder = new Cylinder(new Circle(plane, c.Radius), m_length);
+      return true;
+    }
+
     Interval ProfileDomain => m_profile2d?.Domain ?? new Interval(0, 1);
     bool m_transposed; // u and v swapped
     /// <summary>A copy with u and v swapped.</summary>

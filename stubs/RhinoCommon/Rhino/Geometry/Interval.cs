@@ -29,6 +29,12 @@ namespace Rhino.Geometry
     public bool IsSingleton => m_t0 == m_t1;
 
     public double ParameterAt(double normalizedParameter) { return m_t0 + normalizedParameter * (m_t1 - m_t0); }
+    /// <summary>Widens the interval by the value at both ends (a decreasing interval stays decreasing).</summary>
+    public void Expand(double value)
+    {
+      if (m_t0 <= m_t1) { m_t0 -= value; m_t1 += value; }
+      else { m_t0 += value; m_t1 -= value; }
+    }
     public double NormalizedParameterAt(double intervalParameter)
     {
       double len = m_t1 - m_t0;

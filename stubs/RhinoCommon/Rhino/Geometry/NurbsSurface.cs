@@ -51,6 +51,15 @@ namespace Rhino.Geometry
     public Collections.NurbsSurfacePointList Points => new Collections.NurbsSurfacePointList(this);
     public int Degree(int direction) { return direction == 0 ? DegreeU : DegreeV; }
     public int PointCountU => m_cv.GetLength(0);
+    /// <summary>The distinct knot values inside the domain, less one.</summary>
+    public override int SpanCount(int direction)
+    {
+      var d = Domain(direction);
+      var knots = direction == 0 ? KnotsU : KnotsV;
+      var values = new List<double>();
+      foreach (double k in knots) if (k >= d.Min && k <= d.Max && (values.Count == 0 || k > values[values.Count - 1])) values.Add(k);
+      return Math.Max(1, values.Count - 1);
+    }
     public int PointCountV => m_cv.GetLength(1);
     public bool IsRational { get { foreach (var p in m_cv) if (p.W != 1.0) return true; return false; } }
     public Point3d GetControlPoint(int u, int v) { var p = m_cv[u, v]; return new Point3d(p.X / p.W, p.Y / p.W, p.Z / p.W); }

@@ -88,6 +88,12 @@ namespace Rhino.Geometry
       return new Circle(p, m_radius * Math.Cos(radians));
     }
     public Circle LatitudeDegrees(double degrees) { return LatitudeRadians(RhinoMath.ToRadians(degrees)); }
+    /// <summary>The meridian at the longitude: the great circle through both poles, starting on the equator.</summary>
+    public Circle LongitudeRadians(double radians)
+    {
+      var direction = m_plane.XAxis * Math.Cos(radians) + m_plane.YAxis * Math.Sin(radians);
+      return new Circle(new Plane(m_plane.Origin, direction, m_plane.ZAxis), m_radius);
+    }
     public bool Transform(Transform xform)
     {
       var p = m_plane;

@@ -18,6 +18,19 @@ namespace Rhino.Geometry
     internal abstract Point3d Evaluate(double u, double v);
 
     public Point3d PointAt(double u, double v) { return Evaluate(u, v); }
+    /// <summary>The curvature at (u, v); null where the surface has no normal there.</summary>
+    public SurfaceCurvature CurvatureAt(double u, double v)
+    {
+      if (!Evaluate(u, v, 2, out Point3d p, out Vector3d[] d) || IsAtSingularity(u, v, false)) return null;
+      return new SurfaceCurvature(u, v, p, d[0], d[1], d[2], d[3], d[4]);
+    }
+    /// <summary>True where the partial derivatives are parallel (or vanish), so the surface has no normal.</summary>
+    public bool IsAtSingularity(double u, double v, bool exact)
+    {
+      if (!Evaluate(u, v, 1, out Point3d _, out Vector3d[] d)) return true;
+      double cross = Vector3d.CrossProduct(d[0], d[1]).Length, scale = d[0].Length * d[1].Length;
+      return scale == 0 || cross <= (exact ? 0 : RhinoMath.SqrtEpsilon) * scale;
+    }
     public virtual Vector3d NormalAt(double u, double v)
     {
       var du = Domain(0); var dv = Domain(1);
@@ -57,6 +70,8 @@ namespace Rhino.Geometry
       return frame.IsValid;
     }
     public virtual bool IsClosed(int direction) { return false; }
+    /// <summary>The number of spans in the direction: one for a surface without knots.</summary>
+    public virtual int SpanCount(int direction) { return 1; }
     /// <summary>True when the side (0 south, 1 east, 2 north, 3 west) collapses to a point.</summary>
     public bool IsSingular(int side)
     {
@@ -88,6 +103,23 @@ namespace Rhino.Geometry
       FrameAt(du.Mid, dv.Mid, out plane);
       foreach (var p in pts) if (Math.Abs(plane.DistanceTo(p)) > Math.Max(tolerance, RhinoMath.SqrtEpsilon)) return false;
       return plane.IsValid;
+    }
+
+    public bool TryGetSphere(out Sphere sphere) { return TryGetSphere(out sphere, RhinoMath.ZeroTolerance); }
+    /// <summary>Fits a sphere through sampled points and accepts it when all lie on it within the tolerance.</summary>
+    public bool TryGetSphere(out Sphere sphere, double tolerance)
+    {
+      sphere = Sphere.Unset;
+      var du = Domain(0); var dv = Domain(1);
+      var pts = new List<Point3d>();
+      for (int i = 0; i <= 6; i++) for (int j = 0; j <= 6; j++) pts.Add(Evaluate(du.ParameterAt(i / 6.0), dv.ParameterAt(j / 6.0)));
+      var fit = Sphere.FitSphereToPoints(pts);
+      if (!fit.IsValid) return false;
+      var center = fit.Center; double radius = fit.Radius;
+      double tol = Math.Max(tolerance, RhinoMath.SqrtEpsilon * radius);
+      foreach (var p in pts) if (Math.Abs(p.DistanceTo(center) - radius) > tol) return false;
+      sphere = fit;
+      return true;
     }
 
     public bool ClosestPoint(Point3d testPoint, out double u, out double v)

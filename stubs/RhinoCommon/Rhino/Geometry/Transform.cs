@@ -25,6 +25,48 @@ namespace Rhino.Geometry
       }
     }
 
+    /// <summary>
+    /// The eigen decomposition of the symmetric upper 3x3 block (Jacobi rotations): the columns of
+    /// eigenvectors hold the unit eigenvectors, eigenvalues their values in the same order.
+    /// </summary>
+    public bool DecomposeSymmetric(out Transform eigenvectors, out Vector3d eigenvalues)
+    {
+      var a = new double[3, 3];
+      for (int i = 0; i < 3; i++) for (int j = 0; j < 3; j++) a[i, j] = this[i, j];
+      var v = new double[3, 3] { { 1, 0, 0 }, { 0, 1, 0 }, { 0, 0, 1 } };
+      for (int sweep = 0; sweep < 50; sweep++)
+      {
+        double off = Math.Abs(a[0, 1]) + Math.Abs(a[0, 2]) + Math.Abs(a[1, 2]);
+        if (off < 1e-15) break;
+        for (int p = 0; p < 2; p++)
+          for (int q = p + 1; q < 3; q++)
+          {
+            if (Math.Abs(a[p, q]) < 1e-300) continue;
+            double theta = (a[q, q] - a[p, p]) / (2 * a[p, q]);
+            double t = Math.Sign(theta == 0 ? 1 : theta) / (Math.Abs(theta) + Math.Sqrt(theta * theta + 1));
+            double c = 1 / Math.Sqrt(t * t + 1), s = t * c;
+            for (int k = 0; k < 3; k++)
+            {
+              double akp = a[k, p], akq = a[k, q];
+              a[k, p] = c * akp - s * akq; a[k, q] = s * akp + c * akq;
+            }
+            for (int k = 0; k < 3; k++)
+            {
+              double apk = a[p, k], aqk = a[q, k];
+              a[p, k] = c * apk - s * aqk; a[q, k] = s * apk + c * aqk;
+            }
+            for (int k = 0; k < 3; k++)
+            {
+              double vkp = v[k, p], vkq = v[k, q];
+              v[k, p] = c * vkp - s * vkq; v[k, q] = s * vkp + c * vkq;
+            }
+          }
+      }
+      eigenvectors = Identity;
+      for (int i = 0; i < 3; i++) for (int j = 0; j < 3; j++) eigenvectors[i, j] = v[i, j];
+      eigenvalues = new Vector3d(a[0, 0], a[1, 1], a[2, 2]);
+      return eigenvalues.IsValid;
+    }
     public double this[int row, int column]
     {
       get
@@ -161,6 +203,29 @@ namespace Rhino.Geometry
       var ry = Rotation(rotation.Y, Vector3d.YAxis, Point3d.Origin);
       var rz = Rotation(rotation.Z, Vector3d.ZAxis, Point3d.Origin);
       return Translation(offset) * rz * ry * rx * s;
+    }
+    /// <summary>
+    /// The inverse of TextureMapping: the offset, size and X, Y, Z rotation (radians) of this
+    /// mapping placement. False when the linear part is not a rotation times an axis scale.
+    /// </summary>
+    public bool DecomposeTextureMapping(out Vector3d translation, out Vector3d scale, out Vector3d rotation)
+    {
+      translation = new Vector3d(M03, M13, M23); scale = Vector3d.Zero; rotation = Vector3d.Zero;
+      if (M30 != 0 || M31 != 0 || M32 != 0 || M33 == 0) return false;
+      var c0 = new Vector3d(M00, M10, M20); var c1 = new Vector3d(M01, M11, M21); var c2 = new Vector3d(M02, M12, M22);
+      double sx = c0.Length, sy = c1.Length, sz = c2.Length;
+      if (sx == 0 || sy == 0 || sz == 0) return false;
+      // a mirror is carried by a negative Z size
+      if (Det3(M00, M01, M02, M10, M11, M12, M20, M21, M22) < 0) sz = -sz;
+      scale = new Vector3d(sx, sy, sz);
+      // R = Rz * Ry * Rx; its columns are the scaled columns divided by the sizes
+      double r00 = M00 / sx, r10 = M10 / sx, r20 = M20 / sx, r21 = M21 / sy, r22 = M22 / sz, r01 = M01 / sy, r11 = M11 / sy;
+      double ry = Math.Asin(Math.Max(-1.0, Math.Min(1.0, -r20)));
+      double rx, rz;
+      if (Math.Abs(Math.Cos(ry)) > 1e-12) { rx = Math.Atan2(r21, r22); rz = Math.Atan2(r10, r00); }
+      else { rx = 0; rz = Math.Atan2(-r01, r11); }
+      rotation = new Vector3d(rx, ry, rz);
+      return true;
     }
     /// <summary>True when the linear part is a rotation times one scale (a similarity).</summary>
     public bool IsUniformlyScaled()

@@ -7,6 +7,7 @@ namespace Rhino.Geometry
   public struct Vector2d : IEquatable<Vector2d>
   {
     public double X, Y;
+    public bool IsValid => RhinoMath.IsValidDouble(X) && RhinoMath.IsValidDouble(Y);
     public Vector2d(double x, double y) { X = x; Y = y; }
     public static Vector2d Zero => new Vector2d(0, 0);
     public double Length => Math.Sqrt(X * X + Y * Y);

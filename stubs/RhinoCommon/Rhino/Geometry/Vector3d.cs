@@ -14,6 +14,16 @@ namespace Rhino.Geometry
     public Vector3d(Vector3f vector) { X = vector.X; Y = vector.Y; Z = vector.Z; }
 
     public static Vector3d Zero => new Vector3d(0, 0, 0);
+    /// <summary>Splits the vector into s * a + t * b (least squares when it is not in their plane); false when a and b are parallel.</summary>
+    public static bool Decompose(Vector3d vector, Vector3d a, Vector3d b, out double s, out double t)
+    {
+      double aa = a * a, ab = a * b, bb = b * b, va = vector * a, vb = vector * b;
+      double det = aa * bb - ab * ab;
+      if (!(Math.Abs(det) > 1e-300)) { s = 0; t = 0; return false; }
+      s = (va * bb - vb * ab) / det;
+      t = (vb * aa - va * ab) / det;
+      return true;
+    }
     public static Vector3d XAxis => new Vector3d(1, 0, 0);
     public static Vector3d YAxis => new Vector3d(0, 1, 0);
     public static Vector3d ZAxis => new Vector3d(0, 0, 1);

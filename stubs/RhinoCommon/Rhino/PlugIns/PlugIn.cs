@@ -69,6 +69,22 @@ namespace Rhino.PlugIns
       using (var stream = new System.IO.MemoryStream(data))
         ReadDocument(doc, new FileIO.BinaryArchiveReader(stream), options ?? new FileIO.FileReadOptions());
     }
+    /// <summary>
+    /// Hands a plug-in's document data from a file to the loaded plug-in with the id, as the host does
+    /// when it opens a file; data of a plug-in that is not loaded raises RhinoDoc.UnknownPlugInData.
+    /// False when no loaded plug-in read it.
+    /// </summary>
+    public static bool LoadPlugInDocumentData(RhinoDoc doc, Guid pluginId, byte[] data, FileIO.FileReadOptions options)
+    {
+      var p = Find(pluginId);
+      if (p == null)
+      {
+        doc?.RaiseUnknownPlugInData(pluginId);
+        return false;
+      }
+      p.LoadDocumentData(doc, data, options);
+      return true;
+    }
     protected virtual void OnShutdown() { }
 
     /// <summary>The installed plug-ins (id and name): here, the ones the host has loaded.</summary>

@@ -4,7 +4,7 @@ namespace Rhino.Render
   public enum Projection
   {
     None = 0,
-    Closestpoint = 1,
+    ClosestPoint = 1,
     Ray = 2
   }
 }

@@ -87,6 +87,8 @@ namespace Rhino.Render
     public RhinoDoc Document => DocumentAssoc;
     /// <summary>Whether the content comes from a linked file; this stand-in links no files.</summary>
     public bool IsReference() { return false; }
+    /// <summary>Number of uses in its document: those of the document materials tied to this content.</summary>
+    public int UseCount() { return DocumentOwner == null ? 0 : DocumentOwner.Materials.Where(m => m.RenderMaterialInstanceId == Id).Sum(m => m.UseCount); }
     /// <summary>The length unit of the content's document (none for free contents).</summary>
     public LengthUnit ModelUnits => DocumentAssoc?.ModelUnits ?? LengthUnit.None;
     public bool IsHiddenByAutoDelete { get; internal set; }

@@ -17,7 +17,7 @@ namespace Rhino.Render
     public override DocObjects.ModelComponentType ComponentType => DocObjects.ModelComponentType.TextureMapping;
     public TextureMappingType MappingType { get; private set; }
     public TextureSpace TextureSpace { get; set; } = TextureSpace.Single;
-    public Projection Projection { get; set; } = Projection.Closestpoint;
+    public Projection Projection { get; set; } = Projection.ClosestPoint;
     public bool Capped { get; set; }
 
     static TextureMapping Primitive(TextureMappingType type, Plane plane, Interval dx, Interval dy, Interval dz, bool capped)

@@ -4,6 +4,7 @@ namespace Rhino.Render
   public enum TextureSpace
   {
     Single = 0,
-    Divided = 1
+    Divided = 1,
+    ObjectSpace = 2
   }
 }

@@ -80,7 +80,7 @@ namespace Rhino.Runtime
           return new Guid(md5.ComputeHash(System.Text.Encoding.UTF8.GetBytes(Environment.MachineName)));
       }
     }
-    public delegate void ExceptionReportDelegate(object source, Exception ex);
+    public delegate void ExceptionReportDelegate(string source, Exception ex);
     /// <summary>Raised for each exception reported.</summary>
     public static event ExceptionReportDelegate OnExceptionReport;
     /// <summary>Whether the package manager may offer daily builds; kept for the session.</summary>

@@ -6,6 +6,9 @@ namespace Rhino.UI
     // Window sizes and places, kept in the application settings by window type.
     const string WindowPositionsKey = "WindowPositions";
 
+    /// <summary>Gives the window the host's style (nothing to draw here).</summary>
+    public static void UseRhinoStyle(Eto.Forms.Window window) { if (window != null) window.Style = "RhinoStyle"; }
+
     /// <summary>The settings a window of the type keeps its place in, or null when it has kept none.</summary>
     public static PersistentSettings SettingsChildFromWindowType(this Eto.Forms.Window window, System.Type type)
     {

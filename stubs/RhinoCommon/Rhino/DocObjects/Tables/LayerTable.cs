@@ -84,6 +84,8 @@ namespace Rhino.DocObjects.Tables
       m_doc.RaiseLayerTableEvent(new LayerTableEventArgs(m_doc, LayerTableEventType.Deleted, layerIndex, m_layers[layerIndex], m_layers[layerIndex]));
       return true;
     }
+    /// <summary>Deletes the layers it can and gives how many were deleted.</summary>
+    public int Delete(IEnumerable<int> layerIndices, bool quiet) { return layerIndices.ToArray().Count(i => Delete(i, quiet)); }
     public bool Undelete(int layerIndex)
     {
       var l = FindIndex(layerIndex);

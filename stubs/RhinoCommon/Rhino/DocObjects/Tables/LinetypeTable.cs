@@ -46,6 +46,8 @@ namespace Rhino.DocObjects.Tables
       return l?.Index ?? -1;
     }
     public bool Modify(Linetype linetype, int index, bool quiet) { return linetype != null && ReplaceComponent(linetype.Duplicate(), index); }
+    /// <summary>Deletes the linetypes it can and gives how many were deleted.</summary>
+    public int Delete(IEnumerable<int> indices, bool quiet) { return indices.ToArray().Count(i => Delete(i, quiet)); }
     public override bool Delete(int index, bool quiet) { if (index == CurrentLinetypeIndex) return false; return base.Delete(index, quiet); }
     /// <summary>The linetype index an object uses, following its attributes to its layer.</summary>
     public int LinetypeIndexForObject(RhinoObject rhinoObject)

@@ -27,6 +27,7 @@ namespace Rhino.DocObjects.Tables
       var m = m_items.FirstOrDefault(x => (!ignoreDeletedMaterials || !x.IsDeleted) && x.Id == materialId);
       return m?.Index ?? -1;
     }
+    public bool DeleteAt(int materialIndex) { return Delete(materialIndex, true); }
     public bool Modify(Material newSettings, int materialIndex, bool quiet) { return newSettings != null && ReplaceComponent(newSettings.Duplicate(), materialIndex); }
   }
 }

@@ -98,6 +98,7 @@ namespace Rhino.DocObjects.Tables
     public Guid AddLine(Line line) { return Add(new LineCurve(line), null); }
     public Guid AddLine(Line line, ObjectAttributes attributes) { return Add(new LineCurve(line), attributes); }
     public Guid AddLine(Point3d from, Point3d to) { return AddLine(new Line(from, to)); }
+    public Guid AddLine(Point3d from, Point3d to, ObjectAttributes attributes) { return AddLine(new Line(from, to), attributes); }
     public Guid AddPolyline(IEnumerable<Point3d> points) { return AddPolyline(points, null); }
     public Guid AddPolyline(IEnumerable<Point3d> points, ObjectAttributes attributes) { return Add(new PolylineCurve(points), attributes); }
     public Guid AddCircle(Circle circle) { return Add(new ArcCurve(circle), null); }

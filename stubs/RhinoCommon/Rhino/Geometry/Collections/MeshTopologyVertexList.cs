@@ -4,10 +4,19 @@ using System.Collections.Generic;
 
 namespace Rhino.Geometry.Collections
 {
-  public class MeshTopologyVertexList
+  public class MeshTopologyVertexList : IEnumerable<Point3f>
   {
     readonly Mesh m_mesh;
     internal MeshTopologyVertexList(Mesh mesh) { m_mesh = mesh; }
+    /// <summary>The position of a topology vertex.</summary>
+    public Point3f this[int topologyVertexIndex] => (Point3f)m_mesh.m_vertices[topologyVertexIndex];
+    /// <summary>The positions of the topology vertices, each once.</summary>
+    public IEnumerator<Point3f> GetEnumerator()
+    {
+      for (int i = 0; i < m_mesh.m_vertices.Count; i++)
+        if (m_mesh.TopologyIndex(i) == i) yield return (Point3f)m_mesh.m_vertices[i];
+    }
+    System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() { return GetEnumerator(); }
     /// <summary>The topology vertex of a mesh vertex.</summary>
     public int TopologyVertexIndex(int vertexIndex) { return m_mesh.TopologyIndex(vertexIndex); }
     /// <summary>The mesh vertices that share the position of a topology vertex.</summary>

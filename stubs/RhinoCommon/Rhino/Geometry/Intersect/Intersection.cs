@@ -42,6 +42,23 @@ namespace Rhino.Geometry.Intersect
       faceIds = faces.ToArray();
       return points.ToArray();
     }
+    /// <summary>The ray parameter of the first hit on the mesh's triangles (quads as two); negative when the ray misses.</summary>
+    public static double MeshRay(Mesh mesh, Ray3d ray)
+    {
+      double best = -1;
+      if (mesh == null || ray.Direction.IsZero) return best;
+      // a segment long enough to pass the whole mesh, measured in ray parameters
+      double reach = (mesh.GetBoundingBox(false).Diagonal.Length + ray.Position.DistanceTo(mesh.GetBoundingBox(false).Center)) / ray.Direction.Length + 1;
+      Point3d p0 = ray.Position, p1 = ray.PointAt(reach);
+      foreach (var f in mesh.m_faces)
+      {
+        var corners = f.IsQuad ? new[] { (f.A, f.B, f.C), (f.A, f.C, f.D) } : new[] { (f.A, f.B, f.C) };
+        foreach (var (a, b, c) in corners)
+          if (SegmentTriangle(p0, p1, mesh.m_vertices[a], mesh.m_vertices[b], mesh.m_vertices[c], out double t) && (best < 0 || t * reach < best))
+            best = t * reach;
+      }
+      return best;
+    }
     static bool SegmentTriangle(Point3d p0, Point3d p1, Point3d a, Point3d b, Point3d c, out double t)
     {
       t = 0;
@@ -146,6 +163,46 @@ namespace Rhino.Geometry.Intersect
         prevT = t; prevD = dist;
       }
       if (Math.Abs(prevD) <= tolerance && (events.Count == 0 || Math.Abs(events[events.Count - 1].ParameterA - prevT) > 1e-12)) Add(events, curve, prevT, plane);
+      return new CurveIntersections(events);
+    }
+    /// <summary>Points where the curve crosses the surface: sign changes of the distance along the surface normal between curve samples, refined by bisection, kept where the foot point lies on the surface (and, for a face, inside it).</summary>
+    public static CurveIntersections CurveSurface(Curve curve, Surface surface, double tolerance, double overlapTolerance)
+    {
+      if (curve == null || surface == null) return null;
+      var d = curve.Domain;
+      const int n = 256;
+      double tol = Math.Max(tolerance, RhinoMath.ZeroTolerance);
+      System.Func<double, double> signed = t =>
+      {
+        var p = curve.PointAt(t);
+        surface.ClosestPoint(p, out double u, out double v);
+        return (p - surface.PointAt(u, v)) * surface.NormalAt(u, v);
+      };
+      var events = new System.Collections.Generic.List<IntersectionEvent>();
+      System.Action<double> add = t =>
+      {
+        var p = curve.PointAt(t);
+        surface.ClosestPoint(p, out double u, out double v);
+        var q = surface.PointAt(u, v);
+        if (p.DistanceTo(q) > tol) return;
+        if (surface is BrepFace face && face.IsPointOnFace(u, v) == PointFaceRelation.Exterior) return;
+        if (events.Count > 0 && events[events.Count - 1].PointA.DistanceTo(p) <= tol) return;
+        events.Add(new IntersectionEvent { PointA = p, PointA2 = p, PointB = q, PointB2 = q, ParameterA = t, ParameterB = u, OverlapA = new Interval(t, t), OverlapB = new Interval(u, v) });
+      };
+      double prevT = d.T0, prevD = signed(prevT);
+      if (Math.Abs(prevD) <= tol) add(prevT);
+      for (int i = 1; i <= n; i++)
+      {
+        double t = d.ParameterAt((double)i / n), dist = signed(t);
+        if (Math.Abs(dist) <= tol && Math.Abs(prevD) > tol) add(t);
+        else if (prevD * dist < 0 && Math.Abs(dist) > tol)
+        {
+          double a = prevT, b = t, da = prevD;
+          for (int k = 0; k < 60; k++) { double m = 0.5 * (a + b), dm = signed(m); if (da * dm <= 0) b = m; else { a = m; da = dm; } }
+          add(0.5 * (a + b));
+        }
+        prevT = t; prevD = dist;
+      }
       return new CurveIntersections(events);
     }
     static void Add(System.Collections.Generic.List<IntersectionEvent> events, Curve curve, double t, Plane plane)

@@ -14,5 +14,7 @@ namespace Rhino.Geometry.Intersect
     public double ParameterB { get; internal set; }
     public Interval OverlapA { get; internal set; }
     public Interval OverlapB { get; internal set; }
+    /// <summary>The surface parameters of a curve-surface (or curve-plane) event, kept in OverlapB.</summary>
+    public void SurfacePointParameter(out double u, out double v) { u = OverlapB.T0; v = OverlapB.T1; }
   }
 }

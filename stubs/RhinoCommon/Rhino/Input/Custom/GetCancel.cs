@@ -37,6 +37,8 @@ namespace Rhino.Input.Custom
       }
       return rc;
     }
+    /// <summary>Cancels the task being waited for (its token).</summary>
+    public void Cancel() { m_source.Cancel(); }
     public override void Dispose() { m_source.Dispose(); }
   }
 }

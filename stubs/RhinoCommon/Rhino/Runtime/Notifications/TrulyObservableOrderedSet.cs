@@ -50,9 +50,13 @@ namespace Rhino.Runtime.Notifications
     }
     /// <summary>Holds back change reports until ResumeNotifications; then one reset is reported if anything changed.</summary>
     public void SuspendNotifications() { m_suspended++; }
-    public void ResumeNotifications()
+    public void ResumeNotifications() { ResumeNotifications(true); }
+    /// <summary>As ResumeNotifications; without report, the changes held back are dropped.</summary>
+    internal void ResumeNotifications(bool report)
     {
-      if (m_suspended > 0 && --m_suspended == 0 && m_changed_while_suspended)
+      if (m_suspended > 0 && --m_suspended == 0 && !report)
+        m_changed_while_suspended = false;
+      if (m_suspended == 0 && m_changed_while_suspended)
       {
         m_changed_while_suspended = false;
         OnCollectionChanged(new NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Reset));

@@ -26,6 +26,35 @@ namespace Rhino.UI.Forms
     /// <summary>The SVG export dialog, accepted with its default page.</summary>
     public static Display.ViewCaptureSettings EtoExportSvg(uint documentSerialNumber, PersistentSettings settings) { return DefaultPage(documentSerialNumber, false); }
 
+    /// <summary>The print dialog, accepted with the saved settings (and the caller's changes); its view model is kept in PrintInterfaceTable.</summary>
+    public static Commands.Result ShowPrintDialog(string title, uint documentSerialNumber, PersistentSettings settings, bool selectedObjectsOnly, bool modal, System.Action<ViewModels.PrintOptionsViewModel> configure)
+    {
+      if (RhinoDoc.FromRuntimeSerialNumber(documentSerialNumber) == null) return Commands.Result.Failure;
+      var vm = ViewModels.PrintInterfaceTable.GetViewModelForPrinting(settings, selectedObjectsOnly);
+      vm.Update(documentSerialNumber, settings, selectedObjectsOnly);
+      configure?.Invoke(vm);
+      ViewModels.PrintInterfaceTable.ViewModel = vm;
+      return Commands.Result.Success;
+    }
+
+    /// <summary>The PDF save dialog, accepted with its default: the name in the document's folder, or the temporary folder.</summary>
+    public static Eto.Forms.DialogResult ShowSavePdfFileDialog(string defaultName, uint documentSerialNumber, out string path)
+    {
+      var doc = RhinoDoc.FromRuntimeSerialNumber(documentSerialNumber);
+      var folder = string.IsNullOrEmpty(doc?.Path) ? System.IO.Path.GetTempPath() : System.IO.Path.GetDirectoryName(doc.Path);
+      path = System.IO.Path.Combine(folder, defaultName + ".pdf");
+      return Eto.Forms.DialogResult.Ok;
+    }
+
+    /// <summary>True when the file exists and cannot be opened for writing.</summary>
+    public static bool IsPdfInUse(string path)
+    {
+      if (string.IsNullOrEmpty(path) || !System.IO.File.Exists(path)) return false;
+      try { using (System.IO.File.Open(path, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite, System.IO.FileShare.None)) return false; }
+      catch (System.IO.IOException) { return true; }
+      catch (System.UnauthorizedAccessException) { return true; }
+    }
+
     static Display.ViewCaptureSettings DefaultPage(uint documentSerialNumber, bool selectedObjectsOnly)
     {
       var doc = RhinoDoc.FromRuntimeSerialNumber(documentSerialNumber);

@@ -21,5 +21,14 @@ namespace Rhino.UI.Annotations
       bool italic = face.IndexOf("Italic", System.StringComparison.OrdinalIgnoreCase) >= 0 || face.IndexOf("Oblique", System.StringComparison.OrdinalIgnoreCase) >= 0;
       return Rhino.DocObjects.Font.FromQuartetProperties(familyName, bold, italic);
     }
+
+    /// <summary>The installed document font of the quartet with the bold and italic asked for, or null.</summary>
+    public static Rhino.DocObjects.Font RhinoFont(string quartetName, bool bold, bool italic)
+    {
+      return Rhino.DocObjects.Font.FromQuartetProperties(quartetName, bold, italic);
+    }
+
+    /// <summary>The installed font quartets, by name.</summary>
+    public static Rhino.DocObjects.FontQuartet[] FontQuartets => Rhino.DocObjects.Font.InstalledFontsAsQuartets();
   }
 }

@@ -12,7 +12,9 @@ namespace Rhino.UI.Controls
     public string Text { get { return m_header.Text; } set { m_header.Text = value; } }
     public Eto.Forms.Panel ContentPanel { get; }
     public int ContentIndent { get; set; }
-    public bool Expanded { get; set; } = true;
+    bool m_expanded = true;
+    public bool Expanded { get { return m_expanded; } set { if (m_expanded == value) return; m_expanded = value; ExpandedChanged?.Invoke(this, System.EventArgs.Empty); } }
+    public event System.EventHandler ExpandedChanged;
     public bool Collapsible { get; set; } = true;
     public bool UseLargeText { get; set; }
     public void SetHeaderContent(string text) { Text = text; }

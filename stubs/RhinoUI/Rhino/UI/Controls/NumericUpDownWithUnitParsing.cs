@@ -11,6 +11,10 @@ namespace Rhino.UI.Controls
     /// <summary>A box that reads typed numbers with units (useParsing), or plain numbers.</summary>
     public NumericUpDownWithUnitParsing(bool useParsing) : this(false, false) { UseParsing = useParsing; }
     public bool UseParsing { get; } = true;
+    /// <summary>A box that shows the unit after the number (useUnitSuffix).</summary>
+    public NumericUpDownWithUnitParsing(bool useUnitSuffix, bool snapForSizingMode = false, bool useKeyDown = false) : this(snapForSizingMode, useKeyDown) { UseUnitSuffix = useUnitSuffix; }
+    public bool UseUnitSuffix { get; }
+    public bool ShowBorder { get; set; } = true;
     public bool ShowStepper { get; set; } = true;
     /// <summary>True when Enter in the box commits the value rather than going to the dialog's default button.</summary>
     public bool WantReturn { get; set; }

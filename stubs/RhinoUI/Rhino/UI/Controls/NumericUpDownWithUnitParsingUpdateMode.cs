@@ -16,6 +16,9 @@ namespace Rhino.UI.Controls
     Custom = 32,
     OnFocusLoss = 64,
     OnValueChanged = 128,
-    OnEnter = 256
+    OnEnter = 256,
+    Increments = 512,
+    Decimals = 1024,
+    OnEndEditingAndScroll = 2048
   }
 }

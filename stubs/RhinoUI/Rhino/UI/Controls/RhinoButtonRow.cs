@@ -19,6 +19,7 @@ namespace Rhino.UI.Controls
     }
     /// <summary>The controls of the row, in order.</summary>
     public System.Collections.ObjectModel.ObservableCollection<Control> Items { get; }
+    public int Spacing { get { return m_stack.Spacing; } set { m_stack.Spacing = value; } }
     public Button AddButton(string text, EventHandler<EventArgs> click)
     {
       var b = new Button { Text = text };

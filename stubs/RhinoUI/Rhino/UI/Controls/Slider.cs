@@ -57,5 +57,11 @@ namespace Rhino.UI.Controls
     public bool DrawEndLines { get; set; }
     public bool DrawTextOnTop { get; set; }
     public bool DrawTextLabels { get; set; }
+    public bool DisplayRange { get; set; } = true;
+    public bool BallMarker { get; set; }
+    public bool DrawBarColor { get; set; } = true;
+    /// <summary>Raised, and named in PropertyChanged, when a drag of the slider ends.</summary>
+    public event EventHandler OnEndChanged;
+    protected override void OnMouseUp(MouseEventArgs e) { base.OnMouseUp(e); OnEndChanged?.Invoke(this, EventArgs.Empty); Raise(nameof(OnEndChanged)); }
   }
 }

@@ -29,6 +29,8 @@ namespace Rhino.UI.Forms
     [Flags]
     public enum ShowButtons { None = 0, OK = 1, Cancel = 2, OkCancel = OK | Cancel, Close = 4, Single = 8 }
     public ShowButtons Buttons { get; set; } = ShowButtons.OkCancel;
+    /// <summary>Extra controls shown beside the dialog buttons.</summary>
+    public Control ButtonOptions { get; set; }
     /// <summary>Whether the dialog keeps its place between showings (the stand-in shows no window).</summary>
     public bool SavePosition { get; set; }
     public bool ShowHelpButton { get; set; }

@@ -11,7 +11,7 @@ namespace Rhino.UI.Forms.ViewModels
     public bool EnableMultiFileSaving { get; set; }
 
     /// <summary>One file name per page, in order: the prefix, then the page name (or number).</summary>
-    public static List<string> ComposeFileNames(IList<PrintFileOptions> options, string prefix, string extension)
+    public static string[] ComposeFileNames(IList<PrintFileOptions> options, string prefix, string extension)
     {
       var names = new List<string>();
       var used = new HashSet<string>(System.StringComparer.OrdinalIgnoreCase);
@@ -24,7 +24,7 @@ namespace Rhino.UI.Forms.ViewModels
         for (int n = 2; !used.Add(name); n++) name = prefix + "_" + page + "_" + n + extension;
         names.Add(name);
       }
-      return names;
+      return names.ToArray();
     }
   }
 }
