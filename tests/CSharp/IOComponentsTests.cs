@@ -27,6 +27,7 @@ namespace Tests
     const string BakeContent = "{1FAE4C7A-D84A-4F04-8400-179E13193381}";
     const string GridTexture = "{a0bd7fd9-b461-48ac-b282-9b93a6eaf35c}";
     const string QueryModelObjects = "{5120229F-167B-48A3-A8F9-21111D9FE4C0}";
+    const string QueryInstalledFonts = "{c6d7093d-90a1-4cad-9533-c066222b322b}";
 
     static PointCloud Cloud(params Point3d[] points) => new PointCloud(points);
 
@@ -120,6 +121,21 @@ namespace Tests
       Assert.Equal("", Messages(query, GH_RuntimeMessageLevel.Error) + Messages(query, GH_RuntimeMessageLevel.Warning));
       var layers = query.Params.Output[0].VolatileData.AllData(true).Cast<Grasshopper.Rhinoceros.ModelContent>().Select(x => x.Path.ToString()).ToArray();
       Assert.Equal(new[] { "Walls", "Wall Details" }, layers);
+    }
+
+    [Fact]
+    public void QueriesListTheInstalledFontsMatchingAFamilyAndKind()
+    {
+      // Regular upright faces of the families matching the name; no installed font is single-stroke.
+      var c = Solve(QueryInstalledFonts, "DejaVu Sans*");
+      Assert.Equal("", Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning));
+      var fonts = c.Params.Output[0].VolatileData.AllData(true).Cast<Grasshopper.Rhinoceros.ModelFont>().ToArray();
+      Assert.NotEmpty(fonts);
+      Assert.All(fonts, f => Assert.StartsWith("DejaVu Sans", f.FamilyName));
+      Assert.All(fonts, f => Assert.False(f.Value.Bold || f.Value.Italic));
+      Set(c, 5, true);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Empty(Values(c, 0));
     }
 
     [Fact]

@@ -24,10 +24,27 @@ Namespace Grasshopper.GUI.Base
       lum
     End Enum
 
-    Public ReadOnly Property Bounds() As Rectangle
+    Public Sub New(ByVal bounds As Rectangle)
+      Me.Bounds = bounds
+    End Sub
+
+    ''' <summary>
+    ''' Setting the bounds centres a square content region of the largest fitting radius and
+    ''' resizes the sphere, keeping its orientation.
+    ''' </summary>
+    Public Property Bounds() As Rectangle
       Get
         Return m_bounds
       End Get
+      Set(ByVal value As Rectangle)
+        m_bounds = value
+        Dim r As Integer = Math.Max(1, CInt(Radius))
+        m_content = New Rectangle(m_bounds.X + m_bounds.Width \ 2 - r, m_bounds.Y + m_bounds.Height \ 2 - r, 2 * r, 2 * r)
+        Dim frame As Plane = Plane.WorldXY
+        If (m_sphere.IsValid) Then frame = m_sphere.EquatorialPlane
+        m_sphere = New Sphere(frame, r)
+        ClearGeoCaches()
+      End Set
     End Property
 
     Public ReadOnly Property Content() As Rectangle
@@ -183,6 +200,51 @@ Namespace Grasshopper.GUI.Base
         Case Else
           Return False
       End Select
+    End Function
+
+    ''' <summary>
+    ''' A press on the grip drags the chosen colour; a press elsewhere on the sphere turns it.
+    ''' </summary>
+    Public Function MouseDown(ByVal e As MouseEventArgs) As Boolean
+      Me.m_dragmode = GH_ColourSphere.DragMode.none
+      If (e.Button <> MouseButtons.Left) Then Return False
+      Dim u As Double
+      Dim v As Double
+      If (m_gripBox.Contains(e.Location)) Then
+        Me.m_dragmode = GH_ColourSphere.DragMode.grip
+      ElseIf (SphereCoordinates(e.Location, m_sphere, u, v)) Then
+        Me.m_dragmode = GH_ColourSphere.DragMode.sphere
+        m_mousedown_uv = New Point2d(u, v)
+      Else
+        Return False
+      End If
+      m_mousedown_sp = m_sphere
+      m_mousedown_pt = e.Location
+      Return True
+    End Function
+
+    Public Function MouseMove(ByVal e As MouseEventArgs) As Boolean
+      Dim u As Double
+      Dim v As Double
+      Select Case m_dragmode
+        Case GH_ColourSphere.DragMode.grip
+          If (Not SphereCoordinates(e.Location, m_sphere, u, v)) Then Return False
+          m_colour = New Point3d(u, v, 0.0)
+          Return True
+        Case GH_ColourSphere.DragMode.sphere
+          ' The point grabbed at mouse down follows the mouse across the sphere.
+          Dim p0 As Point3d = m_mousedown_sp.PointAt(m_mousedown_uv.X, m_mousedown_uv.Y)
+          Dim p1 As Point3d = PointToWorld(e.Location)
+          Dim h As Double = m_mousedown_sp.Radius ^ 2 - (p1.X ^ 2 + p1.Y ^ 2)
+          If (h < 0.0) Then Return False
+          p1.Z = Math.Sqrt(h)
+          Dim s As Sphere = m_mousedown_sp
+          s.Transform(Transform.Rotation(p0 - s.Center, p1 - s.Center, s.Center))
+          m_sphere = s
+          ClearGeoCaches()
+          Return True
+      End Select
+      Return False
     End Function
 
     ''' <summary>

@@ -335,6 +335,17 @@ Namespace Grasshopper.Kernel.Special
       End If
       Return MyBase.RespondToMouseUp(sender, e)
     End Function
+    Public Overrides Function RespondToMouseDoubleClick(sender As GH_Canvas, e As GH_CanvasMouseEvent) As GH_ObjectResponse
+      If e.Button = MouseButtons.Left Then
+        Dim popup As New GH_NumberSliderPopup()
+        popup.Setup(Owner)
+        GH_WindowsFormUtil.CenterFormOnCursor(popup, True)
+        If popup.ShowDialog(Instances.DocumentEditor) = DialogResult.OK Then Owner.ExpireSolution(True)
+        popup.Dispose()
+        Return GH_ObjectResponse.Handled
+      End If
+      Return MyBase.RespondToMouseDoubleClick(sender, e)
+    End Function
 
     Protected Overrides Sub Render(canvas As GH_Canvas, graphics As Graphics, channel As GH_CanvasChannel)
       If channel <> GH_CanvasChannel.Objects Then Return

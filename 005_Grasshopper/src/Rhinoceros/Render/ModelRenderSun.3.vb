@@ -127,6 +127,18 @@ Namespace Grasshopper.Rhinoceros.Render
       .Enabled = True,
       .Intensity = 1.0
     }
+    Friend Shared ReadOnly Property J2000Epoch As New Date(2000, 1, 1, 12, 0, 0)
+    ''' <summary>
+    ''' The active document's sun; with no document, the full fallback: equator, prime meridian,
+    ''' zone 0, no daylight saving and J2000 noon.
+    ''' </summary>
+    Friend Shared ReadOnly Property Active As ModelRenderSun
+      Get
+        Dim document As Rhino.RhinoDoc = Instances.ActiveRhinoDoc
+        If document IsNot Nothing Then Return Attributes.From(document)
+        Return New Attributes With {.Enabled = True, .Intensity = 1.0, .North = 90.0, .Latitude = 0.0, .Longitude = 0.0, .TimeZone = 0.0, .DaylightSavingEnabled = False, .DaylightSavingMinutes = 0, .DateTime = J2000Epoch}
+      End Get
+    End Property
 #End Region
     Public Shared Widening Operator CType(attributes As Attributes) As ModelRenderSun
       Return If(attributes Is Nothing, Nothing, New ModelRenderSun(attributes))

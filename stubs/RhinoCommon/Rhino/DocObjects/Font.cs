@@ -91,6 +91,10 @@ namespace Rhino.DocObjects
       var font = new Font(quartetName, bold ? FontWeight.Bold : FontWeight.Normal, italic ? FontStyle.Italic : FontStyle.Upright, false, false);
       return font.IsInstalled ? font : null;
     }
+    /// <summary>True for single-stroke fonts, whose glyphs are open strokes. The stand-in reads no glyph outlines: the installed fonts count as outline fonts.</summary>
+    public bool IsSingleStrokeFont => false;
+    /// <summary>True for fonts made for engraving (single-stroke ones): none, as above.</summary>
+    public bool IsEngravingFont => IsSingleStrokeFont;
     /// <summary>True for the host's geometric tolerance (feature control frame) symbol font.</summary>
     public bool IsGeometricToleranceFont => string.Equals(FamilyName, "Y14.5-2018", StringComparison.OrdinalIgnoreCase);
 
