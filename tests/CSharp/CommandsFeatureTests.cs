@@ -629,5 +629,24 @@ namespace Tests
         Assert.Equal(0.0, box.Max.Z - box.Min.Z, 3);
       }
     }
+
+    [Fact]
+    public void ScriptedFillSrfFillsTheSquareOfFourLines()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var corners = new[] { new Point3d(0, 0, 0), new Point3d(20, 0, 0), new Point3d(20, 20, 0), new Point3d(0, 20, 0) };
+        var ids = Enumerable.Range(0, 4).Select(i => s.Doc.Objects.AddCurve(new LineCurve(corners[i], corners[(i + 1) % 4]))).ToList();
+        // The curves and Enter end the picking, Enter accepts the surface.
+        Console.SetIn(new System.IO.StringReader(string.Join(" ", ids) + "\n\n\n\n"));
+        s.Run("-FillSrf");
+        var fill = s.Doc.Objects.Select(o => o.Geometry).OfType<Brep>().SingleOrDefault();
+        Assert.True(fill != null, s.Text);
+        var box = fill.GetBoundingBox(false);
+        Assert.Equal(20.0, box.Max.X, 3);
+        Assert.Equal(0.0, box.Min.Y, 3);
+        Assert.Equal(0.0, box.Max.Z - box.Min.Z, 3);
+      }
+    }
   }
 }

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
-using Commands.Views;
 using Eto.Forms;
 using Rhino;
 using Rhino.Commands;

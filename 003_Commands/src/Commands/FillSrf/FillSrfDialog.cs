@@ -7,7 +7,6 @@ using Rhino.Geometry;
 using Rhino.UI;
 using System.Timers;
 using Eto.Serialization.Xaml;
-using Rhino.Runtime.InProcess;
 using Rhino.UI.Controls;
 using Rhino.UI.Internal.TabPanels;
 using System.Linq;

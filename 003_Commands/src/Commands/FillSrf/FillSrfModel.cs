@@ -8,7 +8,6 @@ using Rhino.Geometry;
 using Rhino.Geometry.Collections;
 using Rhino.Input;
 using Rhino.Input.Custom;
-using Rhino.Notifications;
 using Rhino.Runtime.Notifications;
 using Mesh = Rhino.Geometry.Mesh;
 using BrepLoop = Rhino.Geometry.BrepLoop;
@@ -17,8 +16,8 @@ using ControlPoint = Rhino.Geometry.ControlPoint;
 namespace Commands.Commands.FillSrf
 {
     using System.Runtime.InteropServices;
-    using DocObjects.Custom;
-    using FileIO;
+    using Rhino.DocObjects.Custom;
+    using Rhino.FileIO;
 
     [Guid("3B513AE9-BE8C-4157-ADE1-5EF5A2D101EF")]
     public class FillSrfModel : UserData

@@ -15,7 +15,6 @@ using Rhino.Geometry;
 using Rhino.Geometry.Intersect;
 using Rhino.Input;
 using Rhino.Input.Custom;
-using Rhino.Notifications;
 using Rhino.Runtime.Notifications;
 using Rhino.UI;
 

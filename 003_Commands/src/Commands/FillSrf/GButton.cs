@@ -216,11 +216,11 @@ namespace Commands.Commands.FillSrf
             Size = new System.Drawing.Size(20, 20);
             RhinoDoc.ActiveDoc.Views.Redraw();
         }
-        protected override bool OnMouseDown(MouseState args)
+        protected override void OnMouseDown(MouseState args)
         {
             if(@readonly)
             {
-                return true;
+                return;
             }
 
             // Only a plain left or right button acts; other buttons or combinations go to the base
@@ -260,10 +260,10 @@ namespace Commands.Commands.FillSrf
                 Mouse.Position = new Eto.Drawing.PointF(mousePosition.X + 1f, mousePosition.Y);
                 Mouse.Position = new Eto.Drawing.PointF(Mouse.Position.X - 1f, Mouse.Position.Y);
 
-                return true;
+                return;
             }
 
-            return base.OnMouseDown(args);
+            base.OnMouseDown(args);
         }
 
 
@@ -271,5 +271,13 @@ namespace Commands.Commands.FillSrf
         {
             base.OnDraw(args);
         }
+    }
+
+    internal enum FillSrfContinuity
+    {
+        /// <summary>
+        /// The G values equal their continuity order, with Internal below them at -1.
+        /// </summary>
+        Internal = -1, G0 = 0, G1 = 1, G2 = 2
     }
 }

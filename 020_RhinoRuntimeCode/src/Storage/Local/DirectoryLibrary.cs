@@ -42,6 +42,9 @@ namespace Rhino.Runtime.Code.Storage.Local
     /// </summary>
     public class DirectoryLibraryMutable : DirectoryLibraryMutable<LibraryShelf<LibraryPath, StorageEntry>, LibraryPath, StorageEntry>
     {
+        [DataConstructor]
+        protected DirectoryLibraryMutable() { }
+
         public DirectoryLibraryMutable(Uri directoryUri)
             : base(directoryUri, LanguageSpec.Any) { }
 
@@ -436,6 +439,7 @@ namespace Rhino.Runtime.Code.Storage.Local
         public override void Read(IReader reader)
         {
             this.ReadBase(reader, "base");
+            this.UpdateBasePath();
         }
 
         public override void Write(IWriter writer)

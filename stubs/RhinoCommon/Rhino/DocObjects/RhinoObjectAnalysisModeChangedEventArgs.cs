@@ -9,5 +9,7 @@ namespace Rhino.DocObjects
     public RhinoObject RhinoObject { get; }
     public Guid AnalysisModeId { get; }
     public bool Enabled { get; }
+    public uint DocumentSerialNumber => RhinoObject?.Document?.RuntimeSerialNumber ?? 0;
+    public Guid ObjectId => RhinoObject?.Id ?? Guid.Empty;
   }
 }

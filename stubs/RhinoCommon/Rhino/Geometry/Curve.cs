@@ -311,6 +311,10 @@ namespace Rhino.Geometry
     /// Sorts the curves into chains whose ends meet within the tolerance, each curve taken once and
     /// turned as needed; false when there is nothing to sort.
     /// </summary>
+    public static bool SortCurves(IEnumerable<Curve> curves, double tolerance, out IList<IList<SortedSegment>> chains)
+    {
+      return SortCurves(curves?.ToArray(), tolerance, out chains);
+    }
     public static bool SortCurves(Curve[] curves, double tolerance, out IList<IList<SortedSegment>> chains)
     {
       chains = new List<IList<SortedSegment>>();

@@ -10,5 +10,7 @@ namespace Rhino.UI
     public string ChoicesProperty { get; set; }
     /// <summary>The property with the names shown for the offered values.</summary>
     public string ChoicesNamesProperty { get; set; }
+    /// <summary>The host's spelling of ChoicesNamesProperty.</summary>
+    public string ChoicesNamesPropety { get => ChoicesNamesProperty; set => ChoicesNamesProperty = value; }
   }
 }

@@ -3,8 +3,5 @@ namespace Rhino.UI
 {
   public class UserInterfaceIcon : UserInterfaceObject
   {
-    /// <summary>The SVG text of the icon.</summary>
-    public string Svg { get; private set; }
-    public void SetSvg(string svg) { Svg = svg; }
   }
 }

@@ -4,7 +4,15 @@ namespace Rhino.UI
 {
   public abstract class UserInterfaceObject
   {
+    protected UserInterfaceObject() { }
+    /// <summary>An object at the offset, in pixels, of the given size.</summary>
+    protected UserInterfaceObject(System.Drawing.PointF location, System.Drawing.Size size) { Location = location; Size = size; }
     public System.Drawing.Size Size { get; set; } = new System.Drawing.Size(16, 16);
+    /// <summary>The SVG text of the object's picture.</summary>
+    public string Svg { get; private set; }
+    public void SetSvg(string svg) { Svg = svg; }
+    /// <summary>Makes the object follow the model point.</summary>
+    protected void Track3dPoint(Geometry.Point3d point) { TrackingPoint = point; }
     public ControlHorizontalAlignment HorizontalAlignment { get; set; } = ControlHorizontalAlignment.Center;
     public ControlVerticalAlignment VerticalAlignment { get; set; } = ControlVerticalAlignment.Center;
     /// <summary>The model point the object follows; null for none.</summary>

@@ -19,6 +19,7 @@ namespace Rhino.UI.Controls
     OnEnter = 256,
     Increments = 512,
     Decimals = 1024,
-    OnEndEditingAndScroll = 2048
+    OnEndEditingAndScroll = 2048,
+    ValueChanged = 4096
   }
 }

@@ -9,5 +9,7 @@ namespace Rhino.UI.Controls
     public ToggleSwitch() { CheckedChanged += (s, e) => IsOnChanged?.Invoke(this, EventArgs.Empty); }
     public bool IsOn { get { return Checked == true; } set { Checked = value; } }
     public event EventHandler<EventArgs> IsOnChanged;
+    /// <summary>The state the switch shows.</summary>
+    public bool DefaultState { get { return IsOn; } set { IsOn = value; } }
   }
 }
