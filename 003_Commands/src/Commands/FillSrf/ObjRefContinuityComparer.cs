@@ -1,5 +1,3 @@
-using Rhino;
-using Rhino.DocObjects;
 using System.Collections.Generic;
 
 namespace Commands.Commands.FillSrf
@@ -13,10 +11,7 @@ namespace Commands.Commands.FillSrf
   {
     public bool Equals(ObjRefContinuity x, ObjRefContinuity y)
     {
-      return x.ObjRef.Document.RuntimeSerialNumber == y.ObjRef.Document.RuntimeSerialNumber
-        && x.ObjRef.RuntimeSerialNumber == y.ObjRef.RuntimeSerialNumber
-        && x.ObjRef.ObjectId == y.ObjRef.ObjectId
-        && x.ObjRef.GeometryComponentIndex == y.ObjRef.GeometryComponentIndex;
+      return ObjRefComparer.Default.Equals(x.ObjRef, y.ObjRef);
     }
 
     public int GetHashCode(ObjRefContinuity obj)
