@@ -135,10 +135,14 @@ Namespace Grasshopper
       End Get
     End Property
 
-    ''' <summary>Opens a folder in the system file browser.</summary>
+    ''' <summary>Opens a folder in the system file browser (off Windows through the desktop's opener, xdg-open).</summary>
     Public Shared Sub ShowFolderInExplorer(ByVal folder As String)
       If String.IsNullOrEmpty(folder) OrElse Not Directory.Exists(folder) Then Return
-      Process.Start(New ProcessStartInfo(folder) With {.UseShellExecute = True})
+      If Environment.OSVersion.Platform = PlatformID.Unix Then
+        Process.Start(New ProcessStartInfo("xdg-open", """" & folder & """") With {.UseShellExecute = False})
+      Else
+        Process.Start(New ProcessStartInfo(folder) With {.UseShellExecute = True})
+      End If
     End Sub
   End Class
 End Namespace

@@ -3,7 +3,7 @@ using System;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
 
-internal static class UnsafeNativeMethods
+internal static partial class UnsafeNativeMethods
 {
   #region toolbar manager
   internal enum ToolBarManagerCursorConsts
@@ -574,5 +574,34 @@ internal static class UnsafeNativeMethods
     doc.Views.Redraw();
     return (int)Rhino.Commands.Result.Success;
   }
+  #endregion
+
+  #region document properties pages
+  /// <summary>The scripted linetype page: lists the document's linetypes and their patterns on the command line.</summary>
+  internal static int RHC_RhDocPropsLinetypeRunScript(uint docSerialNumber)
+  {
+    var doc = Rhino.RhinoDoc.FromRuntimeSerialNumber(docSerialNumber);
+    if (doc == null) return (int)Rhino.Commands.Result.Failure;
+    foreach (var lt in doc.Linetypes)
+      Rhino.RhinoApp.WriteLine(lt.Name + ": " + lt.PatternString(true));
+    return (int)Rhino.Commands.Result.Success;
+  }
+
+  /// <summary>The scripted hatch pattern page: lists the document's hatch patterns on the command line.</summary>
+  internal static int RHC_RhDocPropsHatchPatternRunScript(uint docSerialNumber)
+  {
+    var doc = Rhino.RhinoDoc.FromRuntimeSerialNumber(docSerialNumber);
+    if (doc == null) return (int)Rhino.Commands.Result.Failure;
+    foreach (var hp in doc.HatchPatterns)
+      Rhino.RhinoApp.WriteLine(hp.Name + (string.IsNullOrEmpty(hp.Description) ? "" : ": " + hp.Description));
+    return (int)Rhino.Commands.Result.Success;
+  }
+  #endregion
+  #region dimension layer
+  /// <summary>The layer new annotations go on, per document serial number; a document not listed puts them on the current layer.</summary>
+  internal static readonly Dictionary<uint, int> DimensionLayers = new Dictionary<uint, int>();
+  internal static bool RHC_RhUseDimensionLayer(uint docSerialNumber) { return DimensionLayers.ContainsKey(docSerialNumber); }
+  /// <summary>The dimension layer's index; -2147483647 when the document has none.</summary>
+  internal static int RHC_RhGetDimensionLayerIndex(uint docSerialNumber) { return DimensionLayers.TryGetValue(docSerialNumber, out var index) ? index : -2147483647; }
   #endregion
 }

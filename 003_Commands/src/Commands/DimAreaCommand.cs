@@ -19,7 +19,7 @@ namespace Commands.Commands
 
     protected override Result RunCommand(RhinoDoc doc, RunMode mode)
     {
-      Result rc = Result.Failed;
+      Result rc = Result.Failure;
       // The Text or Leader choice is kept in settings between runs.
       bool bMakeLeader = Settings.GetBool("MakeLeader", true);
       while (true)

@@ -16,7 +16,6 @@ using Rhino.UI.Controls;
 using Rhino.UI.Forms;
 using Rhino.Input.Custom;
 using Rhino.Input;
-using UnsafeNativeMethods = Rhino.Runtime.UnsafeNativeMethods;
 
 namespace Commands.Commands
 {

@@ -236,7 +236,7 @@ namespace Commands.Commands
 
       // The factor converts lengths in the current units to millimetres or inches. For example,
       // metres to millimetres gives 1000.
-      factor = LengthUnit.Scale(ref unit, ref new_unit);
+      factor = LengthUnit.Scale(unit, new_unit);
 
       return new_unit.ToUnitSystem(out var _);
     }

@@ -557,7 +557,7 @@ namespace Commands.Commands
                 Get();
                 CalculateTransform(View().ActiveViewport, Point());
                 Result rc = CommandResult();
-                if (rc == Result.Success)
+                if (rc == Rhino.Commands.Result.Success)
                     xform = m_xform;
                 return rc;
             }

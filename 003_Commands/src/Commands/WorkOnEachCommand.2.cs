@@ -1653,13 +1653,13 @@ namespace Commands.Commands
 
         var g_circleDisplayCPlane = curveDisplayCPlane;
 
-        (g_circleDisplayCPlane.m_zaxis, g_circleDisplayCPlane.m_yaxis) = (g_circleDisplayCPlane.m_yaxis, g_circleDisplayCPlane.m_zaxis);
+        (g_circleDisplayCPlane.ZAxis, g_circleDisplayCPlane.YAxis) = (g_circleDisplayCPlane.YAxis, g_circleDisplayCPlane.ZAxis);
 
         g_circle.Plane = g_circleDisplayCPlane;
 
         p.DrawCircle(g_circle, attractorColor);
 
-        (g_circleDisplayCPlane.m_zaxis, g_circleDisplayCPlane.m_xaxis) = (g_circleDisplayCPlane.m_xaxis, g_circleDisplayCPlane.m_zaxis);
+        (g_circleDisplayCPlane.ZAxis, g_circleDisplayCPlane.XAxis) = (g_circleDisplayCPlane.XAxis, g_circleDisplayCPlane.ZAxis);
 
         g_circle.Plane = g_circleDisplayCPlane;
 
@@ -1941,7 +1941,7 @@ namespace Commands.Commands
         }
       }
 
-      public bool IsRegistered() => m_slider.IsRegistered();
+      public bool IsRegistered() => m_slider.IsRegistered;
 
       /// <summary>
       /// Double-clicking opens a text box over the slider. Only an Enter close with a parseable

@@ -32,7 +32,7 @@ namespace VectorComponents.PointComponents
 
         protected override void RegisterInputParams(GH_InputParamManager pManager)
         {
-            pManager.Register_BoxParam("Region", "R", "Box that defines the 3D region for point insertion", new GH_Box(new Box(Plane.WorldXY, new Interval(0.0, 10.0), new Interval(0.0, 10.0), new Interval(0.0, 2.0))));
+            pManager.Register_BoxParam("Region", "R", "Box that defines the 3D region for point insertion", new GH_Box(new Box(Rhino.Geometry.Plane.WorldXY, new Interval(0.0, 10.0), new Interval(0.0, 10.0), new Interval(0.0, 2.0))));
             pManager.Register_IntegerParam("Count", "N", "Number of points to add", 100);
             pManager.Register_IntegerParam("Seed", "S", "Random seed for insertion", 1);
             pManager.Register_PointParam("Points", "P", "Optional pre-existing population", GH_ParamAccess.list);

@@ -81,7 +81,7 @@ namespace IOComponents.ModelAttributes
             int i = 0;
             // Inputs are read by position, so the order of the i++ reads must match the order of
             // the inputs array.
-            if(!TryGetData(DA, inputs[i++].Param.Name, out GH_ModelView view)) return;
+            if(!TryGetData(DA, inputs[i++].Param.Name, out ModelView view)) return;
             TryGetDataList(DA, inputs[i++].Param.Name, out IGH_GeometricGoo[] geometry);
             TryGetData(DA, inputs[i++].Param.Name, out double? border);
 
@@ -109,7 +109,7 @@ namespace IOComponents.ModelAttributes
             // array.
             int j = 0;
             // The view is rebuilt from the adjusted viewport but keeps the incoming title.
-            TrySetData(DA, outputs[j++].Param.Name, () => new GH_ModelView(viewportInfo, view.Title));
+            TrySetData(DA, outputs[j++].Param.Name, () => new ModelView(viewportInfo, view.Title));
             // The box output is in camera coordinates, not world coordinates, because it was built
             // with the camera transform.
             TrySetData(DA, outputs[j++].Param.Name, () => bbox);

@@ -29,6 +29,8 @@ namespace Rhino
     public UnitSystem UnitSystem => m_system;
     public double MetersPerUnit => m_meters;
     public string Name => m_name ?? m_system.ToString();
+    /// <summary>The name shown to the user: the custom unit's name, or the unit system's (plural) name.</summary>
+    public string DisplayName => m_name ?? m_system.ToString();
     public UnitSystem ToUnitSystem(out double metersPerUnit) { metersPerUnit = m_meters; return m_system; }
     /// <summary>The unit of the set nearest in size to this one (null when the set is empty or this unit has no size).</summary>
     public UnitSystem? ToUnitSystem(out double metersPerUnit, System.Collections.Generic.IEnumerable<UnitSystem> unitSystems)

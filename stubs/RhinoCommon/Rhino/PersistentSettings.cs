@@ -29,6 +29,10 @@ namespace Rhino
       if (!m_children.TryGetValue(key, out var child)) m_children[key] = child = new PersistentSettings();
       return child;
     }
+    readonly HashSet<string> m_hidden = new HashSet<string>();
+    /// <summary>Keeps the setting out of the settings pages.</summary>
+    public void HideSettingFromUserInterface(string key) { m_hidden.Add(key); }
+    public bool IsSettingHiddenFromUserInterface(string key) { return m_hidden.Contains(key); }
     public PersistentSettings GetChild(string key)
     {
       if (!m_children.TryGetValue(key, out var child)) throw new KeyNotFoundException(key);

@@ -60,17 +60,25 @@ namespace Rhino
     public static event EventHandler Idle;
     public static event EventHandler Closing;
     internal static void RaiseIdle() { Idle?.Invoke(null, EventArgs.Empty); }
-    internal static void RaiseClosing() { Closing?.Invoke(null, EventArgs.Empty); }
+    internal static void RaiseClosing() { IsClosing = true; Closing?.Invoke(null, EventArgs.Empty); }
+    /// <summary>True once the host has begun to close (Closing raised).</summary>
+    public static bool IsClosing { get; private set; }
+    /// <summary>True once Exit asked the host to end.</summary>
+    public static bool IsExiting => ExitRequested;
     /// <summary>Set by Exit: the host ends once the running command returns.</summary>
     internal static bool ExitRequested { get; set; }
     /// <summary>Asks the host to close once the running command has ended.</summary>
     public static void Exit() { ExitRequested = true; }
 
-    public static void Write(string message) { Console.Write(message); }
-    public static void Write(string format, params object[] args) { Console.Write(format, args); }
-    public static void WriteLine() { Console.WriteLine(); }
-    public static void WriteLine(string message) { Console.WriteLine(message); }
-    public static void WriteLine(string format, params object[] args) { Console.WriteLine(format, args); }
+    static readonly System.Text.StringBuilder s_history = new System.Text.StringBuilder();
+    /// <summary>All the command line has shown in this session.</summary>
+    public static string CommandHistoryWindowText { get { lock (s_history) return s_history.ToString(); } }
+    static void History(string text) { lock (s_history) s_history.Append(text); }
+    public static void Write(string message) { Console.Write(message); History(message); }
+    public static void Write(string format, params object[] args) { Write(string.Format(format, args)); }
+    public static void WriteLine() { Console.WriteLine(); History(Environment.NewLine); }
+    public static void WriteLine(string message) { Console.WriteLine(message); History(message + Environment.NewLine); }
+    public static void WriteLine(string format, params object[] args) { WriteLine(string.Format(format, args)); }
 
     /// <summary>Raised when application settings change.</summary>
     public static event EventHandler AppSettingsChanged;
@@ -91,6 +99,10 @@ namespace Rhino
     public static bool RunScript(string script, string mruDisplayString, bool echo) { return RunScript(script, echo); }
     public static bool RunScript(uint documentSerialNumber, string script, string mruDisplayString, bool echo) { return RunScript(script, echo); }
 
+    /// <summary>The kind of licence installed: none is (the licence service stand-in refuses).</summary>
+    public static Installation InstallationType => Installation.Undefined;
+    /// <summary>The days left on a timed licence: none.</summary>
+    public static int DaysUntilExpiration => 0;
     /// <summary>Asks the licence service to refresh the licence: the service stand-in refuses.</summary>
     public static bool RefreshRhinoLicense()
     {
@@ -108,7 +120,9 @@ namespace Rhino
       else RunScript(characters, false);
     }
 
-    public static void SetCommandPrompt(string prompt) { if (!string.IsNullOrEmpty(prompt)) WriteLine(prompt); }
+    public static void SetCommandPrompt(string prompt) { CommandPrompt = prompt ?? string.Empty; if (!string.IsNullOrEmpty(prompt)) WriteLine(prompt); }
+    /// <summary>The prompt last set on the command line.</summary>
+    public static string CommandPrompt { get; private set; } = string.Empty;
     public static void SetCommandPrompt(string prompt, string promptDefault) { SetCommandPrompt(prompt); }
     public static void SetCommandPromptMessage(string prompt) { SetCommandPrompt(prompt); }
 

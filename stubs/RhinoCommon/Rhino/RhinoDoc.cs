@@ -184,17 +184,22 @@ namespace Rhino
         ModelUnitSystem = value.UnitSystem;
       }
     }
+    /// <summary>Ends the get that waits for input so that it runs again: the stand-in's gets read typed items and never wait, so there is none.</summary>
+    public void TimeoutActiveGet() { }
     public string GetUnitSystemName(bool modelUnits, bool capitalize, bool singular, bool abbreviate)
     {
-      var u = modelUnits ? ModelUnitSystem : PageUnitSystem;
+      return UnitSystemName(modelUnits ? ModelUnitSystem : PageUnitSystem, capitalize, singular, abbreviate, m_custom_unit_names[modelUnits ? 0 : 1]);
+    }
+    internal static string UnitSystemName(UnitSystem u, bool capitalize, bool singular, bool abbreviate, string customName)
+    {
       string name;
-      if (u == UnitSystem.CustomUnits) name = m_custom_unit_names[modelUnits ? 0 : 1] ?? "custom units";
+      if (u == UnitSystem.CustomUnits) name = customName ?? "custom units";
       else if (abbreviate) name = UnitAbbreviation(u);
       else { name = u.ToString().ToLowerInvariant(); if (singular && name.EndsWith("s")) name = name.Substring(0, name.Length - 1); if (name == "feet" && singular) name = "foot"; if (name == "inche") name = "inch"; }
       if (capitalize && name.Length > 0) name = char.ToUpperInvariant(name[0]) + name.Substring(1);
       return name;
     }
-    static string UnitAbbreviation(UnitSystem u)
+    internal static string UnitAbbreviation(UnitSystem u)
     {
       switch (u)
       {

@@ -7,7 +7,7 @@ namespace Rhino
   {
     readonly RhinoDoc m_doc;
     readonly uint m_serial;
-    public RhinoDocUndoRecord(RhinoDoc doc, string description) { m_doc = doc; m_serial = doc?.BeginUndoRecord(description) ?? 0; }
+    public RhinoDocUndoRecord(RhinoDoc document, string description) { m_doc = document; m_serial = document?.BeginUndoRecord(description) ?? 0; }
     public uint UndoRecordSerialNumber => m_serial;
     public void Dispose() { m_doc?.EndUndoRecord(m_serial); }
   }

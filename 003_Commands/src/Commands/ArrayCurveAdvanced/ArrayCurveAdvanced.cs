@@ -792,7 +792,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
             // Uniform mode drives all three axes from one ramp, read from the first axis with a
             // positive extent, and keeps the object's proportions.
-            if (p.ScaleMode == ArrayCurveScaleMode.DistributeUniform)
+            if (p.ScaleMode == ArrayCurveScaleMode.Uniform)
             {
                 double rawUniform;
                 double ref_extent;
@@ -995,7 +995,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
             // Stair and between-existing frames keep their own Z axis; the other modes turn Z onto
             // the target by the smallest rotation.
-            if (parameters.OrientationMode != ArrayCurveOrientationMode.None &&
+            if (
                 parameters.OrientationMode != ArrayCurveOrientationMode.Stairlike &&
                 parameters.OrientationMode != ArrayCurveOrientationMode.BetweenExisting)
             {
@@ -1910,7 +1910,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
             // An explicit strict axis overrides the rotated footprint, floored at 1% of the
             // largest scaled size.
-            if (!ctx.parameters.RelaxSpacing && ctx.parameters.StrictSpacingAxis != ArrayCurveStrictSpacingAxis.None)
+            if (!ctx.parameters.RelaxSpacing && ctx.parameters.StrictSpacingAxis != ArrayCurveStrictSpacingAxis.Auto)
             {
                 double chosen;
                 switch (ctx.parameters.StrictSpacingAxis)
@@ -2079,7 +2079,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 return w;
             }
 
-            if (!ctx.parameters.RelaxSpacing && ctx.parameters.StrictSpacingAxis != ArrayCurveStrictSpacingAxis.None)
+            if (!ctx.parameters.RelaxSpacing && ctx.parameters.StrictSpacingAxis != ArrayCurveStrictSpacingAxis.Auto)
             {
                 double chosen;
                 switch (ctx.parameters.StrictSpacingAxis)
@@ -2289,7 +2289,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
             double shift_bbox_y = 0.0, shift_bbox_z = 0.0;
 
-            if (parameters.VerticalAlignment != ArrayCurveVerticalAlignmentMode.None
+            if (parameters.VerticalAlignment != ArrayCurveVerticalAlignmentMode.Unset
                 && parameters.VerticalAlignment != ArrayCurveVerticalAlignmentMode.InPlace)
             {
                 switch (parameters.VerticalAlignment)
@@ -2307,7 +2307,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 }
             }
 
-            if (parameters.HorizontalAlignment != ArrayCurveHorizontalAlignmentMode.None
+            if (parameters.HorizontalAlignment != ArrayCurveHorizontalAlignmentMode.Unset
                 && parameters.HorizontalAlignment != ArrayCurveHorizontalAlignmentMode.InPlace)
             {
                 switch (parameters.HorizontalAlignment)

@@ -1391,7 +1391,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
       objRef = replay.GetRhinoObjRef(0);
       if (objRef is null)
         return false;
-      if (!replay.TryGetString(1, ref json))
+      if (!replay.TryGetString(1, out json))
         return false;
       if (!replay.TryGetInt(2, out objectMode))
         return false;
@@ -1412,7 +1412,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
         driveDomain = new Rhino.Geometry.Interval(d0, d1);
       // A missing slot 7 yields an empty component string. DecodeComponents then gives no
       // components, and the drive is rebuilt from the ObjRef alone.
-      if (!replay.TryGetString(7, ref driveComponentsEncoded))
+      if (!replay.TryGetString(7, out driveComponentsEncoded))
         driveComponentsEncoded = string.Empty;
 
       return true;
@@ -2001,7 +2001,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
           return;
 
         // Never cut into a command in progress.
-        if (RhinoApp.InCommand > 0)
+        if (RhinoApp.InCommand() > 0)
           return;
 
         var doc = e.View?.Document;

@@ -186,7 +186,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                     if (!m_is_end_grip) return false;
                     if (m_vm == null || m_vm.Parameters == null) return false;
                     if (!m_vm.Parameters.SnapToKinks) return false;
-                    if (m_vm.Parameters.ArrayCurveKinkMode != ArrayCurveKinkMode.RepeatFirstSegment) return false;
+                    if (m_vm.Parameters.ArrayCurveKinkMode != ArrayCurveKinkHandlingMode.RepeatPerSegment) return false;
                     if (m_vm.TargetCurve == null || !m_vm.TargetCurve.IsValid) return false;
 
                     return true;

@@ -14,7 +14,6 @@ using System.Runtime.CompilerServices;
 using Rhino;
 using Rhino.Input;
 using System.Globalization;
-using ArrayCurve.Commands;
 
 namespace Commands.Commands.ArrayCurveAdvanced
 {
@@ -592,7 +591,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
       double GetBaseAlignmentShift()
       {
         // Original alignment keeps the pivot where it is, so no shift is applied.
-        if (m_vm.Parameters.VerticalAlignment == ArrayCurveVerticalAlignmentMode.Original)
+        if (m_vm.Parameters.VerticalAlignment == ArrayCurveVerticalAlignmentMode.InPlace)
           return 0d;
 
         // Uses the live Conduit's stored bbox.
@@ -800,13 +799,13 @@ namespace Commands.Commands.ArrayCurveAdvanced
       /// </summary>
       private const double MinHalfWidth = 0.05;
 
-      public AxisSizeGrip.AxisDirection CurrentMode => m_axis_dir;
+      public AxisDirection CurrentMode => m_axis_dir;
 
       private bool m_has_valid_mid = false;
       private readonly Func<double> m_get_size;
       private readonly Action<double> m_set_size;
       private readonly ArrayCurveAdvancedViewModel m_vm;
-      private readonly AxisSizeGrip.AxisDirection m_axis_dir;
+      private readonly AxisDirection m_axis_dir;
       private bool m_is_dragging = false;
       private bool m_is_mouse_over = false;
       private double m_drag_ratio;
@@ -841,7 +840,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
       public MidSizeGrip(ArrayCurveAdvancedViewModel vm, Color color,
           Func<double> getSize, Action<double> setSize,
           Func<Transform> getTransform,
-          AxisSizeGrip.AxisDirection axisDir = AxisSizeGrip.AxisDirection.PlusY)
+          AxisDirection axisDir = AxisDirection.PlusY)
           : base(Point3d.Origin, Vector3d.YAxis)
       {
         ArrowShape = GripUserInterfaceObjectShape.Arrow;

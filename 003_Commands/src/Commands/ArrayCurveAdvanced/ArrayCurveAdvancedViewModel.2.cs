@@ -825,7 +825,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 double oldMax = ActiveDomainMaxT;
                 var changed = SetProperty(value, ref m_repeat_segments);
                 m_parameters.ArrayCurveKinkMode =
-                    value ? ArrayCurveKinkHandlingMode.RepeatWithinT : ArrayCurveKinkHandlingMode.CrossKink;
+                    value ? ArrayCurveKinkHandlingMode.RepeatPerSegment : ArrayCurveKinkHandlingMode.SnapAndDistribute;
                 if (changed) PreserveSpanFractionAcrossActiveRange(oldMax);
 
                 // Range labels show the active max for the toggled mode

@@ -498,7 +498,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                             if (PollEscapeCancel()) { cancelled = true; break; }
 
                             Guid guid = Guid.Empty;
-                            if (m_parameters.FlowMode == ArrayCurveDeformationMode.Transform)
+                            if (m_parameters.FlowMode == ArrayCurveDeformationMode.Rigid)
                             {
                                 // Document.Objects.Transform with deleteOriginal false adds a
                                 // transformed copy and returns its id; the source object stays in

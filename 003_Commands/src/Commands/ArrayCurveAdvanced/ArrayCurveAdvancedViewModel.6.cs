@@ -11,7 +11,6 @@ using Rhino.Geometry;
 using Rhino.Input;
 using Rhino.Input.Custom;
 using Rhino.UI;
-using Commands.Json;
 
 namespace Commands.Commands.ArrayCurveAdvanced
 {

@@ -11,7 +11,6 @@ using Rhino.ApplicationSettings;
 using Rhino.DocObjects;
 using Rhino.Render;
 using Rhino.Runtime;
-using RhinoCommon.Timber;
 using System.Collections.Generic;
 using System.Drawing;
 using System.Globalization;
@@ -22,7 +21,6 @@ using static Rhino.UI.EtoExtensions;
 using Rhino.DocObjects.Tables;
 using System.Security.Cryptography;
 
-using Pipelines.Curves;
 namespace Commands.Commands.ArrayCurveAdvanced
 {
     public partial class ArrayCurveAdvancedViewModel : ViewModel
@@ -166,7 +164,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                     // the zoom.
                     var offsetWorld = anchor + dir * (radius + 5.0 / Math.Max(screenRadius, 1e-6));
                     var screenB = new Rhino.Geometry.Point3d(offsetWorld); screenB.Transform(xf);
-                    var sDirX = screenB.X - screenA.X, sDirY = screenB.Y - screenA.Y;
+                    double sDirX = screenB.X - screenA.X, sDirY = screenB.Y - screenA.Y;
                     var sLen = Math.Sqrt(sDirX * sDirX + sDirY * sDirY);
                     // Skips labels whose outward direction shrinks to a point on screen, for
                     // example when that direction runs along the view axis. Without this check the

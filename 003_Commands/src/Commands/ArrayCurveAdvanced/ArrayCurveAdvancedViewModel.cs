@@ -1,4 +1,3 @@
-using Commands.Commands.Centroid;
 using Commands.UI;
 using Newtonsoft.Json;
 using Rhino;
@@ -496,7 +495,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 {
                     // Stored locations stay as curve parameters in both modes; only the displayed
                     // units change, so every derived display property is raised again.
-                    this.m_parameters.SpanLengthMode = this.m_use_span_percent ? ArrayCurveSpanLengthMode.Percent : ArrayCurveSpanLengthMode.Length;
+                    this.m_parameters.SpanLengthMode = this.m_use_span_percent ? ArrayCurveSpanLengthMode.Percentage : ArrayCurveSpanLengthMode.CurveLength;
                     RaisePropertyChanged(nameof(CurveDomainMax));
                     RaisePropertyChanged(nameof(StartPercent));
                     RaisePropertyChanged(nameof(EndPercent));
@@ -903,7 +902,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 // its old value cannot overwrite the converted spacing.
                 m_is_spacing_mode_toggle = true;
                 m_spacing_mode = value;
-                m_parameters.SpacingMode = m_spacing_mode ? ArrayCurveSpacingMode.Percent : ArrayCurveSpacingMode.Absolute;
+                m_parameters.SpacingMode = m_spacing_mode ? ArrayCurveSpacingMode.Percentage : ArrayCurveSpacingMode.Fixed;
                 RaisePropertyChanged(nameof(SpacingMinValue));
                 RaisePropertyChanged(nameof(SpacingMaxValue));
                 RaisePropertyChanged(nameof(SpacingIncrement));

@@ -1,4 +1,3 @@
-using Commands.Helpers;
 using System;
 using System.Collections.Generic;
 using System.Drawing;

@@ -52,7 +52,7 @@ namespace Commands.Commands.Developer
     /// <summary>
     /// Null when no bitmap is set, so no pixel size is reported.
     /// </summary>
-    public override (int x, int y, int z)? PixelSize2 => BitmapTexture is Bitmap bitmap ? ((int, int, int)?)(bitmap.Width, bitmap.Height, 0) : null;
+    public override (int width, int height, int depth)? PixelSize2 => BitmapTexture is Bitmap bitmap ? ((int, int, int)?)(bitmap.Width, bitmap.Height, 0) : null;
 
     public override string TypeName => Rhino.UI.Localization.LocalizeString("Attributes Tester texture", 1878);
 

@@ -165,7 +165,7 @@ namespace Commands.Commands.Developer
     /// <summary>
     /// Depth is reported as 0 because a bitmap is two-dimensional.
     /// </summary>
-    public override (int x, int y, int z)? PixelSize2 => BitmapTexture is Bitmap bitmap ? ((int, int, int)?)(bitmap.Width, bitmap.Height, 0) : null;
+    public override (int width, int height, int depth)? PixelSize2 => BitmapTexture is Bitmap bitmap ? ((int, int, int)?)(bitmap.Width, bitmap.Height, 0) : null;
 
     public override string TypeName => Rhino.UI.Localization.LocalizeString("MemoryBitmap texture", 1402);
 

@@ -40,13 +40,13 @@ namespace Commands.UI.DocumentProperties
       pages.Add(SectionStylesDocumentPropertiesPanel.NewHost(doc));
     }
 
-    public DocumentPropertiesHost(RhinoDoc doc, string englishPageTitle, string localPageTitle, string imageResourceString, string helpUrl, Func<DocumentPropertiesHost, IDocumentPropertiesPage> newPageControl) : base(englishPageTitle)
+    public DocumentPropertiesHost(RhinoDoc doc, string id, string title, string iconResourceId, string helpUrl, Func<DocumentPropertiesHost, IDocumentPropertiesPage> content) : base(id)
     {
       Document = doc;
-      m_local_page_title = localPageTitle;
-      m_image_resource_string = imageResourceString;
+      m_local_page_title = title;
+      m_image_resource_string = iconResourceId;
       m_help_url = helpUrl;
-      m_new_page_control = newPageControl;
+      m_new_page_control = content;
     }
 
     public RhinoDoc Document { get; }

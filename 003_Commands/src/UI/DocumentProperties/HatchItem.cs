@@ -52,6 +52,24 @@ namespace Commands.UI.DocumentProperties
     public bool NewHatchPattern  { get; set; }
     public bool CanDelete  { get; set; }
 
+    /// <summary>Whether the lists show a preview picture of the pattern for the item.</summary>
+    public bool GeneratePreview { get; set; }
+
+    /// <summary>The text the lists show for the item: its name.</summary>
+    public string Text => Name;
+
+    /// <summary>
+    /// Drops the cached preview so the next read builds it again; the placeholder without a
+    /// pattern keeps its picture.
+    /// </summary>
+    public void ResizeImage()
+    {
+      if (HatchPattern is null)
+        return;
+      m_image = null;
+      RaisePropertyChanged(nameof(Image));
+    }
+
     public Bitmap Image
     {
       get 

@@ -1280,7 +1280,7 @@ namespace Commands.UI.DocumentProperties
         };
 
         // Create a new HatchItem - no need to try and add it to the document immediately
-        HatchItem new_item = ViewModel.CreateHatchItem(copy, isNew: true);
+        HatchItem new_item = ViewModel.CreateHatchItem(copy, import: true);
         // The copy is marked new so that applying the page adds it to the document.
         new_item.NewHatchPattern = true;
 

@@ -413,7 +413,7 @@ namespace Commands.UI.DocumentProperties
     {
       try
       {
-        var dlg = new OpenFileDialog
+        var dlg = new Eto.Forms.OpenFileDialog
         {
           MultiSelect = true,
           Title = Rhino.UI.Localization.LocalizeString("Import Hatch Pattern", 1825),

@@ -5,7 +5,6 @@ using Eto.Forms;
 using Rhino.UI;
 using Rhino.UI.Controls;
 using Commands.ViewModels;
-using Commands.UI.Common;
 using Rhino;
 
 namespace Commands.UI.MeshRepair

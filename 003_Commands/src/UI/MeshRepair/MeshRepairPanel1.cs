@@ -116,7 +116,7 @@ namespace Commands.UI.MeshRepair
       if (HostUtils.RunningOnWindows)
       {
         m_text_area.BackgroundColor = ThemeSettings.Content.List.Enabled.Background;
-        m_text_area.TextColor = AppearanceSettings.GetPaintColor(PaintColor.Text).ToEto();
+        m_text_area.TextColor = AppearanceSettings.GetPaintColor(PaintColor.TextEnabled).ToEto();
         degenerateFaces.TextColor = GetLabelColor(degenerateFaces);
         disjointPints.TextColor = GetLabelColor(disjointPints);
         duplicateFaces.TextColor = GetLabelColor(duplicateFaces);
@@ -162,9 +162,9 @@ namespace Commands.UI.MeshRepair
     /// </summary>
     private Color GetLabelColor(Control ctrl)
     {
-      var paintElement = PaintColor.Text;
+      var paintElement = PaintColor.TextEnabled;
       if (!ctrl.Enabled)
-        paintElement = PaintColor.Text_Disabled;
+        paintElement = PaintColor.TextDisabled;
       return AppearanceSettings.GetPaintColor(paintElement).ToEto();
     }
   }

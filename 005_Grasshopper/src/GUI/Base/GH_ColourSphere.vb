@@ -344,6 +344,30 @@ Namespace Grasshopper.GUI.Base
     Private Sub RenderFCMesh(ByVal G As Graphics)
       If (m_image Is Nothing) Then
         Dim tmp As Mesh = Me.Mesh
+        ' The faces of the near half are painted once, in control coordinates, in the mean
+        ' colour of their vertices; the brush below takes the content part of the image.
+        Dim area As Rectangle = Me.Content
+        If (tmp IsNot Nothing AndAlso area.Width > 0 AndAlso area.Height > 0) Then
+          m_image = New Bitmap(area.Right, area.Bottom)
+          Using ig As Graphics = Graphics.FromImage(m_image)
+            For f As Integer = 0 To tmp.Faces.Count - 1
+              Dim face As MeshFace = tmp.Faces(f)
+              Dim ids As Integer() = If(face.IsTriangle, New Integer() {face.A, face.B, face.C}, New Integer() {face.A, face.B, face.C, face.D})
+              Dim pts As New List(Of PointF)
+              Dim z As Double = 0.0, r As Double = 0.0, gr As Double = 0.0, bl As Double = 0.0
+              For Each id As Integer In ids
+                pts.Add(PointToControl(tmp.Vertices(id)))
+                z += tmp.Vertices(id).Z
+                Dim vc As Color = tmp.VertexColors(id)
+                r += vc.R : gr += vc.G : bl += vc.B
+              Next
+              If (z < 0.0) Then Continue For
+              Using fb As New SolidBrush(Color.FromArgb(CInt(r / ids.Length), CInt(gr / ids.Length), CInt(bl / ids.Length)))
+                ig.FillPolygon(fb, pts.ToArray())
+              End Using
+            Next
+          End Using
+        End If
       End If
 
       If (m_image IsNot Nothing) Then

@@ -17,14 +17,14 @@ Namespace Grasshopper.Kernel.Geometry
   Public Class GH_CurveOffset
 #Region " Members "
 
-    Private m_plane As Plane
+    Private m_plane As Rhino.Geometry.Plane
     Private m_curves As New List(Of GH_SegmentCurve)
 
 #End Region
 
 #Region " Constructors "
 
-    Public Sub New(ByVal curve As Curve, ByVal offsetPlane As Plane)
+    Public Sub New(ByVal curve As Curve, ByVal offsetPlane As Rhino.Geometry.Plane)
       Me.New(New Curve() {curve}, offsetPlane)
     End Sub
 
@@ -32,7 +32,7 @@ Namespace Grasshopper.Kernel.Geometry
     ''' One GH_SegmentCurve is stored per input curve, in input order. A single curve that yields no
     ''' valid segment aborts the whole construction.
     ''' </summary>
-    Public Sub New(ByVal curves As IEnumerable(Of Curve), ByVal offsetPlane As Plane)
+    Public Sub New(ByVal curves As IEnumerable(Of Curve), ByVal offsetPlane As Rhino.Geometry.Plane)
       If curves Is Nothing Then Throw New ArgumentNullException("curves")
       If Not offsetPlane.IsValid Then Throw New InvalidOperationException("Plane must be valid")
 
@@ -46,7 +46,7 @@ Namespace Grasshopper.Kernel.Geometry
         Dim C As Curve = crv.DuplicateCurve()
 
         'Transform the curve to a reference plane (pivot at origin).
-        C.Transform(Transform.ChangeBasis(Plane.WorldXY, offsetPlane))
+        C.Transform(Transform.ChangeBasis(Rhino.Geometry.Plane.WorldXY, offsetPlane))
 
         'Explode the curve itself.
         Dim LC As List(Of Curve) = New List(Of Curve)
@@ -174,7 +174,7 @@ Namespace Grasshopper.Kernel.Geometry
     ''' <summary>
     ''' The plane passed to the constructor; stored segments are in its local coordinates.
     ''' </summary>
-    Public ReadOnly Property OffsetPlane() As Plane
+    Public ReadOnly Property OffsetPlane() As Rhino.Geometry.Plane
       Get
         Return m_plane
       End Get

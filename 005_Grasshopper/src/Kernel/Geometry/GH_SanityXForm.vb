@@ -159,7 +159,7 @@ Namespace Grasshopper.Kernel.Geometry
       End If
     End Sub
 
-    Public Sub MakeSane(ByRef geometry As Plane)
+    Public Sub MakeSane(ByRef geometry As Rhino.Geometry.Plane)
       If (m_trans_0.IsValid) Then
         geometry.Translate(m_trans_0)
       End If
@@ -168,7 +168,7 @@ Namespace Grasshopper.Kernel.Geometry
       End If
     End Sub
 
-    Public Sub MakeInsane(ByRef geometry As Plane)
+    Public Sub MakeInsane(ByRef geometry As Rhino.Geometry.Plane)
       If (m_trans_1.IsValid) Then
         geometry.Translate(m_trans_1)
       End If

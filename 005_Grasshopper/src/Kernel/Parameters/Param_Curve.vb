@@ -19,6 +19,17 @@ Namespace Grasshopper.Kernel.Parameters
         ''' saved under "UnitizeStream".
         ''' </summary>
         Protected m_UnitDomain As Boolean = False
+        ''' <summary>
+        ''' Whether every collected curve is given the domain 0 to 1 (the menu's Reparameterize).
+        ''' </summary>
+        Public Property Reparameterize As Boolean
+            Get
+                Return m_UnitDomain
+            End Get
+            Set(value As Boolean)
+                m_UnitDomain = value
+            End Set
+        End Property
 
         Public Sub New()
             MyBase.New(New GH_InstanceDescription("Curve", "Crv", "Represents a list of 3D Curves", "Params", "Geometry"))

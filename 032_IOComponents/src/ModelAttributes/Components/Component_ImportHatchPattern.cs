@@ -96,7 +96,7 @@ namespace IOComponents.ModelAttributes.Components
 
             // The lambda defers enumeration to the output step; each pattern is converted to the
             // Grasshopper goo type.
-            TrySetDataList(DA, outputs[index++].Param.Name, () => patterns.Select(x => (GH_ModelHatchPattern)x));
+            TrySetDataList(DA, outputs[index++].Param.Name, () => patterns.Select(x => (ModelHatchPattern)x));
         }
     }
 }

@@ -13,6 +13,12 @@ namespace IOComponents.Rhinoceros.Annotations
         {
         }
 
+        /// <summary>The category and subcategory given as one path (category first).</summary>
+        protected internal Component_Annotation(string name, string nickname, string description, string[] categoryPath)
+            : this(name, nickname, description, categoryPath[0], categoryPath.Length > 1 ? categoryPath[1] : null)
+        {
+        }
+
         /// <summary>
         /// Draws the axes of every valid plane in the output named "Plane", only while the
         /// component is selected.

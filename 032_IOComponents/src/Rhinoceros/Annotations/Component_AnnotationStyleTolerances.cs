@@ -27,7 +27,7 @@ public class Component_AnnotationStyleTolerances : ZuiComponent
       NickName = "Tf",
       Description = "Tolerance format:",
       Optional = true,
-      Validate = Param_Integer.Validator.NON_NEGATIVE
+      Validate = Param_Integer.Validator.Error
     }, ParamRelevance.Primary),
     new ParamDefinition(new Param_Integer
     {
@@ -37,7 +37,7 @@ public class Component_AnnotationStyleTolerances : ZuiComponent
       Optional = true,
       Minimum = 0,
       Maximum = 8,
-      Validate = Param_Integer.Validator.CLOSED
+      Validate = Param_Integer.Validator.Error
     }, ParamRelevance.Primary),
     new ParamDefinition(new Param_Integer
     {
@@ -47,7 +47,7 @@ public class Component_AnnotationStyleTolerances : ZuiComponent
       Optional = true,
       Minimum = 0,
       Maximum = 8,
-      Validate = Param_Integer.Validator.CLOSED
+      Validate = Param_Integer.Validator.Error
     }, ParamRelevance.Primary),
     new ParamDefinition(new Param_Number
     {
@@ -71,7 +71,7 @@ public class Component_AnnotationStyleTolerances : ZuiComponent
       Optional = true,
       Minimum = 0.0,
       Maximum = 1.0,
-      Validate = Param_Number.Validator.CLOSED
+      Validate = Param_Number.Validator.Error
     }, ParamRelevance.Primary)
   };
 

@@ -8,6 +8,7 @@ using Grasshopper.Rhinoceros.Annotations;
 using Grasshopper.Rhinoceros.Annotations.Params;
 using Rhino;
 using Rhino.Display;
+using ApplicationSettings = Rhino.ApplicationSettings;
 using Rhino.Geometry;
 
 namespace IOComponents.Rhinoceros.Annotations

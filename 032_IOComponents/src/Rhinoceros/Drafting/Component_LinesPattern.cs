@@ -9,6 +9,7 @@ using Grasshopper.Rhinoceros.Drafting;
 using Grasshopper.Rhinoceros.Drafting.Params;
 using Rhino;
 using Rhino.Geometry;
+using ApplicationSettings = Rhino.ApplicationSettings;
 
 namespace IOComponents.Rhinoceros.Drafting;
 

@@ -19,7 +19,7 @@ namespace IOComponents.Rhinoceros.Filtering
         Name = "Key",
         NickName = "K",
         Description = "The key to use as a filtering criteria",
-        BaseProperty = nameof(Rhino.DocObjects.ObjectAttributes.UserText)
+        BaseProperty = "UserText"
       }),
       new ParamDefinition(new Grasshopper.Kernel.Parameters.Param_GenericObject()
       {

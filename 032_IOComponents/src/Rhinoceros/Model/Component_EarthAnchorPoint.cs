@@ -244,7 +244,7 @@ namespace IOComponents.Rhinoceros.Model
             UseDegrees = true,
             Minimum = -0.25,
             Maximum =  0.25,
-            Validate = Param_Number.Validator.Closed,
+            Validate = Param_Number.Validator.Error,
           },
            ParamRelevance.Primary
         ),
@@ -261,7 +261,7 @@ namespace IOComponents.Rhinoceros.Model
             UseDegrees = true,
             Minimum = -0.50,
             Maximum =  0.50,
-            Validate = Param_Number.Validator.HalfOpen,
+            Validate = Param_Number.Validator.Wrap,
           },
           ParamRelevance.Primary
         ),

@@ -33,10 +33,10 @@ namespace IOComponents.Rhinoceros.Objects
                 Name          = "Source",
                 NickName      = "S",
                 Description   = "Section style source:\r\n" +
-                $"{ObjectSectionAttributesSource.SectionAttributesFromLayer:D}) By Layer\r\n" +
-                $"{ObjectSectionAttributesSource.SectionAttributesFromObject:D}) By Object\r\n" +
-                $"{ObjectSectionAttributesSource.SectionAttributesFromParent:D}) By Parent\r\n" +
-                $"{ObjectSectionAttributesSource.SectionAttributesFromClippingPlane:D}) By Clipping Plane",
+                $"{ObjectSectionAttributesSource.FromLayer:D}) By Layer\r\n" +
+                $"{ObjectSectionAttributesSource.FromObject:D}) By Object\r\n" +
+                $"{ObjectSectionAttributesSource.FromParent:D}) By Parent\r\n" +
+                $"{ObjectSectionAttributesSource.FromSectioner:D}) By Clipping Plane",
                 Optional      = true
             }
             , ParamRelevance.Primary),
@@ -63,10 +63,10 @@ namespace IOComponents.Rhinoceros.Objects
                 Name          = "Source",
                 NickName      = "S",
                 Description   = "Section style source:\r\n" +
-                $"{ObjectSectionAttributesSource.SectionAttributesFromLayer:D}) By Layer\r\n" +
-                $"{ObjectSectionAttributesSource.SectionAttributesFromObject:D}) By Object\r\n" +
-                $"{ObjectSectionAttributesSource.SectionAttributesFromParent:D}) By Parent\r\n" +
-                $"{ObjectSectionAttributesSource.SectionAttributesFromClippingPlane:D}) By Clipping Plane"
+                $"{ObjectSectionAttributesSource.FromLayer:D}) By Layer\r\n" +
+                $"{ObjectSectionAttributesSource.FromObject:D}) By Object\r\n" +
+                $"{ObjectSectionAttributesSource.FromParent:D}) By Parent\r\n" +
+                $"{ObjectSectionAttributesSource.FromSectioner:D}) By Clipping Plane"
             }
             , ParamRelevance.Primary),
             new ParamDefinition(new Param_ModelSectionStyle()
@@ -136,7 +136,7 @@ namespace IOComponents.Rhinoceros.Objects
             // The style is rebuilt only when at least one override is present. If only a section
             // style is supplied, the source falls back to By Object.
             if (AnyHasValue(source, mdlSectionStyle))
-                section = new Value(source ?? ObjectSectionAttributesSource.SectionAttributesFromObject, mdlSectionStyle);
+                section = new Value(source ?? ObjectSectionAttributesSource.FromObject, mdlSectionStyle);
 
             // Without an incoming style and without overrides, the outputs are left unset.
             if (section is null) return;

@@ -350,6 +350,16 @@ namespace IOComponents.Rhinoceros.Query
       return param.MatchText(content.Name, pattern, true, CultureInfo.InvariantCulture);
     }
 
+    protected static bool PassFilter(RenderContent content, string pattern, Param_MatchText param)
+    {
+      if (content == null)
+        return false;
+      // Content from reference files never matches.
+      if (content.IsReference())
+        return false;
+      return param.MatchText(content.Name, pattern, true, CultureInfo.InvariantCulture);
+    }
+
     protected static bool PassFilter(RhinoView content, string pattern, Param_MatchText param)
     {
       if (content == null)

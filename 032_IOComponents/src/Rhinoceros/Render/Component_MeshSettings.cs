@@ -236,7 +236,7 @@ namespace IOComponents.Rhinoceros.Render
           UseDegrees = true,
           Minimum = 0.0,
           Maximum = 0.5,
-          Validate = Param_Number.Validator.Degrees90
+          Validate = Param_Number.Validator.Error
         },
         ParamRelevance.Primary),
       new ParamDefinition(new Param_Number()

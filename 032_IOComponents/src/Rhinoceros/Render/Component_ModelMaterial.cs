@@ -79,7 +79,7 @@ namespace IOComponents.Rhinoceros.Render
         if (shader != null)
         {
           var renderMaterial = shader.MaterialBestGuess();
-          if (material == null && shader.Type != GH_Material.MaterialType.None) attributes.Path = renderMaterial.Name ?? string.Empty;
+          if (material == null && shader.Type != GH_Material.MaterialType.Shader) attributes.Path = renderMaterial.Name ?? string.Empty;
           attributes.Notes = renderMaterial.Notes;
           attributes.Tags = renderMaterial.Tags;
           attributes.RenderMaterial = renderMaterial;

@@ -35,10 +35,10 @@ namespace IOComponents.Rhinoceros.Render
         new ParamDefinition(new Param_Point{Name = "Target", NickName = "T", Description = "Location of the spotlight target", Optional = true}, ParamRelevance.Primary),
         new ParamDefinition(new Param_Boolean {Name = "Enabled", NickName = "E", Description = "Defines if the light is turned on (True) or off (False)", Optional = true }, ParamRelevance.Secondary),
         new ParamDefinition(new Param_Colour{Name = "Colour", NickName = "C", Description = "Diffuse color", Optional = true}, ParamRelevance.Secondary),
-        new ParamDefinition(new Param_Number{Name = "Intensity", NickName = "I", Description = $"Light intensity{Environment.NewLine}[0.0..∞)", Optional = true, Minimum = 0.0, Maximum = double.PositiveInfinity, Validate = Param_Number.Validator.MinOpen}, ParamRelevance.Secondary),
-        new ParamDefinition(new Param_Number{Name = "Shadow Intensity", NickName = "Si", Description = $"Shadow intensity{Environment.NewLine}[0.0..1.0]", Optional = true, Minimum = 0.0, Maximum = 1.0, Validate = Param_Number.Validator.MinOpen}, ParamRelevance.Secondary),
-        new ParamDefinition(new Param_Number{Name = "Spotlight Hardness", NickName = "H", Description = $"Spotlight hardness{Environment.NewLine}[0.0..1.0]", Optional = true, Minimum = 0.0, Maximum = 1.0, Validate = Param_Number.Validator.MinOpen}, ParamRelevance.Primary),
-        new ParamDefinition(new Param_Number{Name = "Spotlight Angle", NickName = "A", Description = "Spotlight angle", Optional = true, AngleParameter = true, UseDegrees = true, Minimum = 0.0, Maximum = 0.25, Validate = Param_Number.Validator.AngleStrictBounds}, ParamRelevance.Primary),
+        new ParamDefinition(new Param_Number{Name = "Intensity", NickName = "I", Description = $"Light intensity{Environment.NewLine}[0.0..∞)", Optional = true, Minimum = 0.0, Maximum = double.PositiveInfinity, Validate = Param_Number.Validator.Error}, ParamRelevance.Secondary),
+        new ParamDefinition(new Param_Number{Name = "Shadow Intensity", NickName = "Si", Description = $"Shadow intensity{Environment.NewLine}[0.0..1.0]", Optional = true, Minimum = 0.0, Maximum = 1.0, Validate = Param_Number.Validator.Error}, ParamRelevance.Secondary),
+        new ParamDefinition(new Param_Number{Name = "Spotlight Hardness", NickName = "H", Description = $"Spotlight hardness{Environment.NewLine}[0.0..1.0]", Optional = true, Minimum = 0.0, Maximum = 1.0, Validate = Param_Number.Validator.Error}, ParamRelevance.Primary),
+        new ParamDefinition(new Param_Number{Name = "Spotlight Angle", NickName = "A", Description = "Spotlight angle", Optional = true, AngleParameter = true, UseDegrees = true, Minimum = 0.0, Maximum = 0.25, Validate = Param_Number.Validator.Error}, ParamRelevance.Primary),
         new ParamDefinition(new Param_Integer{Name = "Falloff", NickName = "F", Description = $@"Falloff: 
 {(int)Attenuation.Constant:D}) Constant
 {(int)Attenuation.Linear:D}) Linear

@@ -39,7 +39,7 @@ namespace IOComponents.Rhinoceros.Render
                 Description = "Light intensity",
                 Optional = true,
                 Minimum = 0,
-                Validate = Param_Number.Validator.Positive
+                Validate = Param_Number.Validator.Error
             }, ParamRelevance.Primary),
 
             new ParamDefinition(new Param_Time()
@@ -85,7 +85,7 @@ namespace IOComponents.Rhinoceros.Render
                 UseDegrees = true,
                 Minimum = -0.25,
                 Maximum = 0.25,
-                Validate = Param_Number.Validator.WithinBounds
+                Validate = Param_Number.Validator.Error
             }, ParamRelevance.Primary),
 
             new ParamDefinition(new Param_Number()
@@ -98,7 +98,7 @@ namespace IOComponents.Rhinoceros.Render
                 UseDegrees = true,
                 Minimum = -0.5,
                 Maximum = +0.5,
-                Validate = Param_Number.Validator.Periodic
+                Validate = Param_Number.Validator.Wrap
             }, ParamRelevance.Primary),
 
             new ParamDefinition(new Param_Number()
@@ -112,7 +112,7 @@ namespace IOComponents.Rhinoceros.Render
                 UseDegrees = true,
                 Minimum = +0.0,
                 Maximum = +1.0,
-                Validate = Param_Number.Validator.Periodic
+                Validate = Param_Number.Validator.Wrap
             }, ParamRelevance.Secondary)
         };
 

@@ -43,7 +43,7 @@ public class Component_SunManual : ZuiComponent
             Description = "Light intensity",
             Optional = true,
             Minimum = 0.0,
-            Validate = Param_Number.Validator.NonNegative
+            Validate = Param_Number.Validator.Error
         }, relevance: ParamRelevance.Primary),
         new ParamDefinition(new Param_Number
         {
@@ -56,7 +56,7 @@ public class Component_SunManual : ZuiComponent
             UseDegrees = true,
             Minimum = 0.0,
             Maximum = 1.0,
-            Validate = Param_Number.Validator.ZeroAndAboveExclusiveLT
+            Validate = Param_Number.Validator.Wrap
         }, relevance: ParamRelevance.Primary),
         new ParamDefinition(new Param_Number
         {
@@ -69,7 +69,7 @@ public class Component_SunManual : ZuiComponent
             UseDegrees = true,
             Minimum = -0.25,
             Maximum = 0.25,
-            Validate = Param_Number.Validator.NotEqualsN0And0andAbove
+            Validate = Param_Number.Validator.Error
         }, relevance: ParamRelevance.Primary),
         new ParamDefinition(new Param_Number
         {
@@ -82,7 +82,7 @@ public class Component_SunManual : ZuiComponent
             UseDegrees = true,
             Minimum = 0.0,
             Maximum = 1.0,
-            Validate = Param_Number.Validator.ZeroAndAboveExclusiveLT
+            Validate = Param_Number.Validator.Wrap
         }, relevance: ParamRelevance.Secondary),
     ];
 

@@ -30,7 +30,7 @@ namespace IOComponents.Rhinoceros.Render
             new ParamDefinition(new Param_Number() { Name = "Gain", NickName = "G", Description = "Gain", Optional = true }, ParamRelevance.Primary),
             new ParamDefinition(new Param_Number() { Name = "Saturation", NickName = "S", Description = "Saturation", Optional = true }, ParamRelevance.Primary),
             new ParamDefinition(new Param_Number() { Name = "Gamma", NickName = "Ga", Description = "Gamma", Optional = true }, ParamRelevance.Primary),
-            new ParamDefinition(new Param_Number() { Name = "Hue Shift", NickName = "H", Description = "Hue Shift", Optional = true, AngleParameter = true, UseDegrees = true, Minimum = 0.0, Maximum = 1.0, Validate = Param_Number.Validator.MinMax }, ParamRelevance.Primary),
+            new ParamDefinition(new Param_Number() { Name = "Hue Shift", NickName = "H", Description = "Hue Shift", Optional = true, AngleParameter = true, UseDegrees = true, Minimum = 0.0, Maximum = 1.0, Validate = Param_Number.Validator.Error }, ParamRelevance.Primary),
         };
 
         private static readonly ParamDefinition[] outputs =

@@ -5,6 +5,8 @@ namespace Rhino.ApplicationSettings
   {
     /// <summary>The language of the user interface, as a Windows locale id (1033: English, United States).</summary>
     public static int LanguageIdentifier => 1033;
+    /// <summary>The size (in points) of the command prompt font.</summary>
+    public static int CommandPromptFontSize { get; set; } = 10;
     static readonly System.Collections.Generic.Dictionary<PaintColor, System.Drawing.Color> s_paint = new System.Collections.Generic.Dictionary<PaintColor, System.Drawing.Color>
     {
       { PaintColor.NormalStart, System.Drawing.Color.FromArgb(240, 240, 240) }, { PaintColor.NormalEnd, System.Drawing.Color.FromArgb(240, 240, 240) },
@@ -23,5 +25,15 @@ namespace Rhino.ApplicationSettings
     public static System.Drawing.Color SelectedObjectColor { get; set; } = System.Drawing.Color.Yellow;
     public static System.Drawing.Color FeedbackColor { get; set; } = System.Drawing.Color.Black;
     public static System.Drawing.Color TrackingColor { get; set; } = System.Drawing.Color.White;
+    public static System.Drawing.Color CrosshairColor { get; set; } = System.Drawing.Color.Black;
+    public static System.Drawing.Color CurrentLayerBackgroundColor { get; set; } = System.Drawing.Color.FromArgb(192, 192, 192);
+    static readonly System.Collections.Generic.Dictionary<WidgetColor, System.Drawing.Color> s_widget = new System.Collections.Generic.Dictionary<WidgetColor, System.Drawing.Color>
+    {
+      { WidgetColor.UAxisColor, System.Drawing.Color.FromArgb(150, 0, 0) }, { WidgetColor.VAxisColor, System.Drawing.Color.FromArgb(0, 150, 0) },
+      { WidgetColor.WAxisColor, System.Drawing.Color.FromArgb(0, 0, 150) },
+    };
+    /// <summary>The colour of the widget (gumball and grip axes).</summary>
+    public static System.Drawing.Color GetWidgetColor(WidgetColor whichColor) { return s_widget.TryGetValue(whichColor, out var c) ? c : System.Drawing.Color.Black; }
+    public static void SetWidgetColor(WidgetColor whichColor, System.Drawing.Color c) { s_widget[whichColor] = c; }
   }
 }

@@ -7,6 +7,8 @@ namespace Rhino.Commands
   public abstract class Command
   {
     protected Command() { lock (s_all) s_all.Add(new WeakReference<Command>(this)); }
+    /// <summary>True when a change of a result object's attributes also replays the command's history.</summary>
+    protected bool HistoryReplayOnObjectAttributeChange { get; set; }
     static readonly System.Collections.Generic.List<WeakReference<Command>> s_all = new System.Collections.Generic.List<WeakReference<Command>>();
     /// <summary>The English (or local) name of the command with the id, or null when there is none.</summary>
     public static string LookupCommandName(Guid commandId, bool englishName)

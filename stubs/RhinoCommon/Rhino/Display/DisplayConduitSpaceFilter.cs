@@ -5,5 +5,7 @@ namespace Rhino.Display
   {
     public RhinoDoc Document { get; set; }
     public DocObjects.ActiveSpace Space { get; set; }
+    /// <summary>A filter of the space only, in any document.</summary>
+    public static implicit operator DisplayConduitSpaceFilter(DocObjects.ActiveSpace space) { return new DisplayConduitSpaceFilter { Space = space }; }
   }
 }

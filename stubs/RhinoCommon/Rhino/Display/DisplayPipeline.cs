@@ -20,6 +20,20 @@ namespace Rhino.Display
     public float DpiScale => 1.0f;
     public System.Drawing.Rectangle ClipBounds => System.Drawing.Rectangle.Empty;
 
+    readonly System.Collections.Generic.Stack<System.Drawing.Color> m_object_colors = new System.Collections.Generic.Stack<System.Drawing.Color>();
+    /// <summary>The colour objects are drawn with, while one is pushed.</summary>
+    public void PushObjectColor(System.Drawing.Color color) { m_object_colors.Push(color); }
+    public void PopObjectColor() { if (m_object_colors.Count > 0) m_object_colors.Pop(); }
+    /// <summary>Asks whether the drawing should stop: nothing interrupts the stand-in's drawing.</summary>
+    public bool InterruptDrawing() { return false; }
+    /// <summary>Whether a world point is seen in the viewport (projects into its screen port).</summary>
+    public bool IsVisible(Point3d worldPoint)
+    {
+      var vp = Viewport;
+      if (vp == null || vp.Size.Width <= 0 || vp.Size.Height <= 0) return false;
+      var p = vp.WorldToClient(worldPoint);
+      return p.X >= 0 && p.Y >= 0 && p.X <= vp.Size.Width && p.Y <= vp.Size.Height;
+    }
     public void DrawPoint(params object[] args) { }
     public void DrawSurfaceDirectionIndicators(params object[] args) { }
     public void DrawPoints(params object[] args) { }
@@ -27,6 +41,8 @@ namespace Rhino.Display
     public void DrawLines(params object[] args) { }
     public void DrawLinesNoClip(params object[] args) { }
     public void DrawDottedLine(params object[] args) { }
+    public enum InferenceLineType { Extension = 0, FadedExtension = 1 }
+    public void DrawInferenceLine(Point3d from, Point3d to, System.Drawing.Color color, InferenceLineType type) { }
     public void DrawDottedPolyline(params object[] args) { }
     public void DrawPatternedLine(params object[] args) { }
     public void DrawPatternedPolyline(params object[] args) { }
@@ -35,6 +51,7 @@ namespace Rhino.Display
     public void DrawCurve(params object[] args) { }
     public void DrawPolyline(params object[] args) { }
     public void DrawPolygon(params object[] args) { }
+    public void DrawPolygon(System.Collections.Generic.IEnumerable<Geometry.Point3d> points, System.Drawing.Color color, bool filled) { }
     public void DrawCircle(params object[] args) { }
     public void DrawArc(params object[] args) { }
     public void DrawBox(params object[] args) { }

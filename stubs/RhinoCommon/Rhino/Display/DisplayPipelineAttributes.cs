@@ -34,6 +34,8 @@ namespace Rhino.Display
     public bool DisableTransparency { get; set; }
     public bool PerPixelLighting { get; set; }
     public bool ShowEdges { get; set; } = true;
+    public bool ShowMeshEdges { get; set; }
+    public bool ShowIsoCurves { get; set; } = true;
     public bool ShowCreases { get; set; } = true;
     public bool ShowSilhouttes { get; set; }
     public int EdgeThickness { get; set; } = 1;
@@ -82,6 +84,7 @@ namespace Rhino.Display
     public int MeshEdgeThickness { get; set; } = 1;
     public float CurveThicknessScale { get; set; } = 1f;
     public PointStyle PointCloudStyle { get; set; } = PointStyle.Simple;
+    public PointStyle PointStyle { get; set; } = PointStyle.Simple;
     public float PointCloudRadius { get; set; } = 2f;
     public float ShadowTransparencyTolerance { get; set; } = 0.5f;
     /// <summary>How the back faces of shaded objects are drawn.</summary>

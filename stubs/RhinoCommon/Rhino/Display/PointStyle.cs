@@ -20,6 +20,7 @@ namespace Rhino.Display
     Asterisk = 15,
     Pin = 16,
     ArrowTail = 17,
-    ArrowTip = 18
+    ArrowTip = 18,
+    Photon = 19
   }
 }

@@ -10,8 +10,16 @@ namespace Rhino.Display
       Document = doc;
       MainViewport = new RhinoViewport(this, name);
       RuntimeSerialNumber = ++s_next_serial;
+      s_views.Add(new WeakReference<RhinoView>(this));
     }
     static uint s_next_serial;
+    static readonly System.Collections.Generic.List<WeakReference<RhinoView>> s_views = new System.Collections.Generic.List<WeakReference<RhinoView>>();
+    /// <summary>The view with the serial number, or null.</summary>
+    public static RhinoView FromRuntimeSerialNumber(uint serialNumber)
+    {
+      foreach (var w in s_views) if (w.TryGetTarget(out var view) && view.RuntimeSerialNumber == serialNumber) return view;
+      return null;
+    }
     /// <summary>The view's number for this session (never 0).</summary>
     public uint RuntimeSerialNumber { get; }
     public RhinoDoc Document { get; }

@@ -113,6 +113,12 @@ namespace Rhino.Display
     public bool GetFrustumNearPlane(out Plane plane) { plane = Snapshot().FrustumNearPlane; return plane.IsValid; }
     public bool GetFrustumFarPlane(out Plane plane) { plane = Snapshot().FrustumFarPlane; return plane.IsValid; }
     /// <summary>The point's position in the view window (pixels).</summary>
+    /// <summary>The line of world points seen at a client point (from the near side of the view to the far side).</summary>
+    public Line ClientToWorld(Point2d clientPoint)
+    {
+      var xform = GetTransform(DocObjects.CoordinateSystem.Screen, DocObjects.CoordinateSystem.World);
+      return new Line(xform * new Point3d(clientPoint.X, clientPoint.Y, 0), xform * new Point3d(clientPoint.X, clientPoint.Y, 1));
+    }
     public Point2d WorldToClient(Point3d worldPoint) { var p = GetTransform(DocObjects.CoordinateSystem.World, DocObjects.CoordinateSystem.Screen) * worldPoint; return new Point2d(p.X, p.Y); }
     /// <summary>A view-window point on the screen: the stand-in's windows sit at the screen's origin.</summary>
     public Point2d ClientToScreen(Point2d clientPoint) { var r = ParentView?.ScreenRectangle ?? System.Drawing.Rectangle.Empty; return new Point2d(clientPoint.X + r.X, clientPoint.Y + r.Y); }

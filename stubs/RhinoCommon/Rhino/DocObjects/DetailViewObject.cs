@@ -16,5 +16,14 @@ namespace Rhino.DocObjects
       return ratio > 0;
     }
     public bool CommitViewportChanges() { return Viewport != null; }
+    /// <summary>Model to page: scaled by the detail's page-to-model ratio (identity when it has none).</summary>
+    public Rhino.Geometry.Transform WorldToPageTransform
+    {
+      get
+      {
+        var ratio = DetailGeometry?.PageToModelRatio ?? 0;
+        return ratio > 0 ? Rhino.Geometry.Transform.Scale(Rhino.Geometry.Point3d.Origin, ratio) : Rhino.Geometry.Transform.Identity;
+      }
+    }
   }
 }

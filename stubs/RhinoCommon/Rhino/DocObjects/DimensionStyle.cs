@@ -146,11 +146,11 @@ namespace Rhino.DocObjects
       SuppressLeadingZeros = SuppressLeading, SuppressTrailingZeros = SuppressTrailing, SuppressLeadingAndTrailingZeros = SuppressLeadingAndTrailing }
     public enum ToleranceDisplayFormat { None = 0, Symmetrical = 1, Deviation = 2, Limits = 3 }
     public enum CenterMarkStyle { None = 0, Mark = 1, MarkAndLines = 2 }
-    public enum ArrowFit { Auto = 0, ArrowsInside = 1, ArrowsOutside = 2 }
+    public enum ArrowFit { Auto = 0, ArrowsInside = 1, ArrowsOutside = 2, ForceWithin = ArrowsInside, ForceOutside = ArrowsOutside }
     public enum TextFit { Auto = 0, TextInside = 1, TextRight = 2, TextLeft = 3, TextHintRight = 4, TextHintLeft = 5 }
     public enum StackDisplayFormat { None = 0, StackHorizontal = 1, StackDiagonal = 2 }
     public enum MaskType { BackgroundColor = 0, MaskColor = 1 }
-    public enum MaskFrame { NoFrame = 0, RectFrame = 1, CapsuleFrame = 2 }
+    public enum MaskFrame { NoFrame = 0, RectFrame = 1, CapsuleFrame = 2, Invisible = NoFrame, Rectangular = RectFrame, Capsule = CapsuleFrame, Circle = 3, Square = 4, Diamond = 5, Triangle = 6, Hexagon = 7, HexagonCapsule = 8, RoundedRectangle = 9 }
     public enum LengthDisplay { ModelUnits = 0, InchesFractional = 1, FeetAndInches = 2, Millmeters = 3, Centimeters = 4, Meters = 5, Kilometers = 6, InchesDecimal = 7, FeetDecimal = 8, Miles = 9 }
     public enum AngleDisplayFormat { DecimalDegrees = 0, DegMinSec = 1, Radians = 2, Grads = 3 }
 

@@ -14,6 +14,14 @@ namespace Rhino.DocObjects
     List<HatchLine> m_lines = new List<HatchLine>();
 
     public HatchPattern() { }
+    /// <summary>A copy of another pattern (name, description, fill and lines).</summary>
+    public HatchPattern(HatchPattern other) : this()
+    {
+      if (other == null) return;
+      Name = other.Name; Description = other.Description; FillType = other.FillType;
+      AlwaysModelDistances = other.AlwaysModelDistances; PatternUnitSystem = other.PatternUnitSystem;
+      SetHatchLines(other.HatchLines);
+    }
 
     public override ModelComponentType ComponentType => ModelComponentType.HatchPattern;
     public string Description { get; set; }
@@ -145,6 +153,25 @@ namespace Rhino.DocObjects
       }
       foreach (var p in result) if (p.HatchLineCount == 0) p.FillType = HatchPatternFillType.Solid;
       return result.ToArray();
+    }
+
+    public static bool WriteToFile(string filename, HatchPattern pattern) { return pattern != null && WriteToFile(filename, new[] { pattern }); }
+    /// <summary>Writes the patterns to a .pat file in the form ReadFromFile reads.</summary>
+    public static bool WriteToFile(string filename, IEnumerable<HatchPattern> patterns)
+    {
+      if (string.IsNullOrEmpty(filename) || patterns == null) return false;
+      var inv = CultureInfo.InvariantCulture;
+      var text = new System.Text.StringBuilder();
+      foreach (var p in patterns)
+      {
+        if (p == null) continue;
+        text.AppendLine("*" + p.Name + (string.IsNullOrEmpty(p.Description) ? "" : ", " + p.Description));
+        foreach (var l in p.m_lines)
+          text.AppendLine(string.Join(", ", new[] { RhinoMath.ToDegrees(l.AngleRadians), l.BasePoint.X, l.BasePoint.Y, l.Offset.X, l.Offset.Y }.Concat(l.Dashes).Select(v => v.ToString("R", inv))));
+      }
+      try { File.WriteAllText(filename, text.ToString()); return true; }
+      catch (IOException) { return false; }
+      catch (UnauthorizedAccessException) { return false; }
     }
 
     /// <summary>The patterns every document starts with.</summary>

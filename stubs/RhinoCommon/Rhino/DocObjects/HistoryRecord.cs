@@ -16,7 +16,16 @@ namespace Rhino.DocObjects
     public bool SetDouble(int id, double value) { m_values[id] = value; return true; }
     public bool SetString(int id, string value) { m_values[id] = value; return true; }
     public bool SetGuid(int id, Guid value) { m_values[id] = value; return true; }
+    public bool SetGuids(int id, IEnumerable<Guid> values) { m_values[id] = new List<Guid>(values ?? new Guid[0]).ToArray(); return true; }
     public bool SetObjRef(int id, ObjRef value) { m_values[id] = value; return true; }
+    /// <summary>Keeps a point picked on an object, with the object it was picked on.</summary>
+    public bool SetPoint3dOnObject(int id, ObjRef objref, Geometry.Point3d value)
+    {
+      if (objref == null || !value.IsValid) return false;
+      m_values[id] = new PointOnObject { Object = objref, Point = value };
+      return true;
+    }
+    internal sealed class PointOnObject { public ObjRef Object; public Geometry.Point3d Point; }
     public void Dispose() { }
   }
 }

@@ -13,6 +13,13 @@ namespace Rhino.DocObjects
     List<Point2d> m_taper;
 
     public Linetype() { }
+    /// <summary>A copy of another linetype (name, pattern, width, caps, joins, taper and shapes).</summary>
+    public Linetype(Linetype other) : this()
+    {
+      if (other == null) return;
+      Name = other.Name;
+      CopyFrom(other);
+    }
 
     /// <summary>The line patterns of a pattern file: "*Name,description" starts one, the next "A,..." line holds its
     /// dashes (positive), gaps (negative) and dots (zero).</summary>
@@ -98,6 +105,25 @@ namespace Rhino.DocObjects
     /// <summary>The room left in the line around each shape.</summary>
     public double ShapeGap { get; set; }
 
+    /// <summary>The linetype's index in its document's table.</summary>
+    public int LinetypeIndex => Index;
+    /// <summary>The pattern of the program's own linetypes (Continuous, By Layer, By Parent) cannot be edited.</summary>
+    public bool IsPatternLocked => IsSystemComponent;
+    /// <summary>The pattern as text: the segment lengths separated by commas, gaps negative; lengths are kept in
+    /// millimeters and given in inches when not asked for millimeters.</summary>
+    public string PatternString(bool millimeters)
+    {
+      return string.Join(", ", m_segments.Select(v => (millimeters ? v : v / 25.4).ToString("0.####", System.Globalization.CultureInfo.InvariantCulture)));
+    }
+    /// <summary>Writes the changed settings of a document linetype back to its table (raising the table's modify event).</summary>
+    public bool CommitChanges()
+    {
+      var table = Document?.Linetypes;
+      if (table == null || Index < 0 || table[Index] == null) return false;
+      if (ReferenceEquals(table[Index], this)) { table.OnChanged(3, Index, this, this); return true; }
+      return table.Modify(this, Index, true);
+    }
+    public Linetype DuplicateLinetype() { return Duplicate(); }
     public Linetype Duplicate()
     {
       var l = (Linetype)MemberwiseClone();

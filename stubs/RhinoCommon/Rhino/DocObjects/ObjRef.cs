@@ -57,6 +57,20 @@ namespace Rhino.DocObjects
     public Geometry.Extrusion Extrusion() { return Geometry() as Geometry.Extrusion; }
     public Brep Brep() { return (m_object?.Geometry as Brep) ?? (Geometry() as Brep); }
 
+    /// <summary>The serial number of the layout detail the object was picked through; 0 when picked in a model view.</summary>
+    public uint SelectionViewDetailSerialNumber() { return 0; }
+    /// <summary>The curve picked and the parameter closest to the pick point (its start when the pick has no point).</summary>
+    public Curve CurveParameter(out double parameter)
+    {
+      parameter = 0;
+      var curve = Curve();
+      if (curve == null) return null;
+      if (m_point.IsValid && curve.ClosestPoint(m_point, out double t)) parameter = t;
+      else parameter = curve.Domain.Min;
+      return curve;
+    }
+    /// <summary>The block definition part the object was picked in; null, as the command line picks top-level objects.</summary>
+    public InstanceObject InstanceDefinitionPart() { return null; }
     public void Dispose() { }
     public override string ToString() { return m_id.ToString(); }
   }

@@ -25,6 +25,15 @@ namespace Rhino.DocObjects
     public bool TryGetDouble(int id, out double value) { return TryGet(id, out value); }
     public bool TryGetString(int id, out string value) { return TryGet(id, out value); }
     public bool TryGetGuid(int id, out Guid value) { return TryGet(id, out value); }
+    public bool TryGetGuids(int id, out Guid[] values) { return TryGet(id, out values); }
+    /// <summary>The point kept on an object: where it was picked, moved with the object when the object was moved.</summary>
+    public bool TryGetPoint3dOnObject(int id, out Geometry.Point3d value)
+    {
+      value = Geometry.Point3d.Unset;
+      if (!TryGet(id, out HistoryRecord.PointOnObject p)) return false;
+      value = p.Point;
+      return true;
+    }
     public ObjRef GetRhinoObjRef(int id) { TryGet(id, out ObjRef value); return value; }
     public void Dispose() { }
   }

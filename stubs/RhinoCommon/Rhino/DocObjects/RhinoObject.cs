@@ -62,6 +62,18 @@ namespace Rhino.DocObjects
     public bool HasHistoryRecord() { return m_history != null; }
     public bool DeleteHistoryRecord() { bool had = m_history != null; m_history = null; return had; }
     public bool SetHistory(HistoryRecord history) { if (history == null) return false; m_history = history; return true; }
+    /// <summary>The ids of the objects the history record was made from (the objects its slots refer to).</summary>
+    public Guid[] HistoryParents()
+    {
+      var ids = new List<Guid>();
+      if (m_history == null) return ids.ToArray();
+      foreach (var value in m_history.m_values.Values)
+      {
+        var id = value is ObjRef r ? r.ObjectId : value is HistoryRecord.PointOnObject p ? p.Object.ObjectId : Guid.Empty;
+        if (id != Guid.Empty && !ids.Contains(id)) ids.Add(id);
+      }
+      return ids.ToArray();
+    }
     public ObjectAttributes Attributes
     {
       get { return m_attributes; }
@@ -90,6 +102,14 @@ namespace Rhino.DocObjects
     /// <summary>0 = not selected, 1 = selected, 2 = selected persistently.</summary>
     public int IsSelected(bool checkSubObjects) { return m_selected; }
     public bool IsSelectable() { return IsSelectable(false, false, false, false); }
+    /// <summary>The indices of the groups the object is in; null when none.</summary>
+    public int[] GetGroupList() { return Attributes?.GetGroupList(); }
+    /// <summary>True when the object's geometry can be meshed: surfaces, breps, extrusions, meshes and subdivision objects.</summary>
+    public bool IsMeshable(Geometry.MeshType meshType)
+    {
+      var g = Geometry;
+      return g is Geometry.Brep || g is Geometry.Surface || g is Geometry.Extrusion || g is Geometry.Mesh || g is Geometry.SubD;
+    }
     public bool IsSelectable(bool ignoreSelectionState, bool ignoreGripsState, bool ignoreLayerLocking, bool ignoreLayerVisibility)
     {
       if (IsDeleted || IsHidden || IsLocked) return false;
@@ -274,6 +294,24 @@ namespace Rhino.DocObjects
         m_attributes.MaterialIndex = index;
         m_attributes.MaterialSource = ObjectMaterialSource.MaterialFromObject;
       }
+    }
+    /// <summary>The gumball frame the object gets with the gumball's current alignment (world): world axes at the centre of its box.</summary>
+    public bool TryGetGumballFrameForCurrentAlignment(ref UI.Gumball.GumballFrame frame)
+    {
+      var box = m_geometry?.GetBoundingBox(true) ?? BoundingBox.Unset;
+      if (!box.IsValid) return false;
+      var plane = Plane.WorldXY;
+      plane.Origin = box.Center;
+      frame.Plane = plane;
+      return true;
+    }
+    /// <summary>The document material the object is drawn with (from the object or its layer), or a default one.</summary>
+    public Material GetMaterial(bool frontMaterial)
+    {
+      var doc = Document;
+      if (doc == null || m_attributes == null) return new Material();
+      int index = m_attributes.MaterialSource == ObjectMaterialSource.MaterialFromLayer ? (doc.Layers.FindIndex(m_attributes.LayerIndex)?.RenderMaterialIndex ?? -1) : m_attributes.MaterialIndex;
+      return doc.Materials.FindIndex(index) ?? new Material();
     }
     public BoundingBox GetBoundingBox() { return GetBoundingBox((Display.RhinoViewport)null); }
     /// <summary>The box the object takes (custom objects may answer another); the document's extents are made of these.</summary>

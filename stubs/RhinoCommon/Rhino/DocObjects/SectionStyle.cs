@@ -8,6 +8,15 @@ namespace Rhino.DocObjects
   public class SectionStyle : ModelComponent
   {
     public SectionStyle() { }
+    /// <summary>A copy of another style's settings (and name).</summary>
+    public SectionStyle(SectionStyle other) : this()
+    {
+      if (other == null) return;
+      var copy = other.Duplicate();
+      foreach (var p in typeof(SectionStyle).GetProperties())
+        if (p.CanRead && p.CanWrite && p.DeclaringType == typeof(SectionStyle)) p.SetValue(this, p.GetValue(copy));
+      Name = other.Name;
+    }
 
     public override ModelComponentType ComponentType => ModelComponentType.SectionStyle;
     public SectionBackgroundFillMode BackgroundFillMode { get; set; } = SectionBackgroundFillMode.Viewport;

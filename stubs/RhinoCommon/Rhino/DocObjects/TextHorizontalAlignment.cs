@@ -6,6 +6,7 @@ namespace Rhino.DocObjects
     Left = 0,
     Center = 1,
     Right = 2,
-    Auto = 3
+    Auto = 3,
+    Justify = 4
   }
 }

@@ -7,6 +7,13 @@ namespace Rhino.DocObjects
     String = 1,
     NewLine = 2,
     Paragraph = 3,
-    Field = 5
+    Field = 5,
+    // the host's names of the kinds above, and the breaks of wrapped text and of table cells
+    Text = String,
+    NewParagraph = Paragraph,
+    WordBreak = 6,
+    MajorCellBreak = 7,
+    MinorCellBreak = 8,
+    NextRowOffset = 9
   }
 }

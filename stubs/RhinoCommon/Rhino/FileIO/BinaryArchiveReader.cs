@@ -10,6 +10,7 @@ namespace Rhino.FileIO
     public bool Read3dmChunkVersion(out int major, out int minor) { major = m_reader.ReadInt32(); minor = m_reader.ReadInt32(); return true; }
     public byte[] ReadByteArray() { int n = m_reader.ReadInt32(); return m_reader.ReadBytes(n); }
     public int ReadInt() { return m_reader.ReadInt32(); }
+    public Geometry.Transform ReadTransform() { var t = new Geometry.Transform(); for (int r = 0; r < 4; r++) for (int c = 0; c < 4; c++) t[r, c] = m_reader.ReadDouble(); return t; }
     public double ReadDouble() { return m_reader.ReadDouble(); }
     public bool ReadBool() { return m_reader.ReadBoolean(); }
     public string ReadString() { return m_reader.ReadString(); }

@@ -14,6 +14,7 @@ namespace Rhino.FileIO
       m_writer.Write(bytes.Length); m_writer.Write(bytes);
     }
     public void WriteInt(int value) { m_writer.Write(value); }
+    public void WriteTransform(Geometry.Transform value) { for (int r = 0; r < 4; r++) for (int c = 0; c < 4; c++) m_writer.Write(value[r, c]); }
     public void WriteDouble(double value) { m_writer.Write(value); }
     public void WriteBool(bool value) { m_writer.Write(value); }
     public void WriteString(string value) { m_writer.Write(value ?? string.Empty); }

@@ -68,6 +68,35 @@ namespace Rhino.Geometry
       var mid = arc.MidPoint; var dir = mid - arc.Center; dir.Unitize();
       return Create(dimStyle, p, p.XAxis, arc.Center, d1, d2, mid + dir * offset);
     }
+    /// <summary>Reshapes the dimension: the centre, the two definition points and the point the arc passes
+    /// through, taken onto the plane. False when a definition point lies on the centre.</summary>
+    public bool AdjustFromPoints(Plane plane, Point3d centerpoint, Point3d defpoint1, Point3d defpoint2, Point3d dimlinepoint)
+    {
+      if (!plane.IsValid) return false;
+      var p = plane;
+      p.Origin = p.ClosestPoint(centerpoint);
+      p.ClosestParameter(defpoint1, out double x1, out double y1);
+      p.ClosestParameter(defpoint2, out double x2, out double y2);
+      p.ClosestParameter(dimlinepoint, out double xd, out double yd);
+      if (new Vector2d(x1, y1).Length <= RhinoMath.ZeroTolerance || new Vector2d(x2, y2).Length <= RhinoMath.ZeroTolerance) return false;
+      Plane = p; DefPoint1 = new Point2d(x1, y1); DefPoint2 = new Point2d(x2, y2); DimlinePoint2d = new Point2d(xd, yd);
+      return true;
+    }
+    /// <summary>Reshapes the dimension from two extension lines (each from its definition point towards its
+    /// direction point): the centre is where they cross in the plane. False when they are parallel.</summary>
+    public bool AdjustFromPoints(Plane plane, Point3d extpoint1, Point3d extpoint2, Point3d dirpoint1, Point3d dirpoint2, Point3d dimlinepoint)
+    {
+      if (!plane.IsValid) return false;
+      plane.ClosestParameter(extpoint1, out double ax, out double ay);
+      plane.ClosestParameter(dirpoint1, out double bx, out double by);
+      plane.ClosestParameter(extpoint2, out double cx, out double cy);
+      plane.ClosestParameter(dirpoint2, out double dx, out double dy);
+      double ux = bx - ax, uy = by - ay, vx = dx - cx, vy = dy - cy;
+      double den = ux * vy - uy * vx;
+      if (Math.Abs(den) <= RhinoMath.ZeroTolerance) return false;
+      double t = ((cx - ax) * vy - (cy - ay) * vx) / den;
+      return AdjustFromPoints(plane, plane.PointAt(ax + t * ux, ay + t * uy), extpoint1, extpoint2, dimlinepoint);
+    }
     public bool Get3dPoints(out Point3d center, out Point3d defpt1, out Point3d defpt2, out Point3d arrowpt1, out Point3d arrowpt2, out Point3d dimline, out Point3d textpt)
     {
       var p = Plane;

@@ -60,6 +60,7 @@ namespace Rhino.Geometry
     }
 
     public double TextHeight { get { return DimensionStyle.TextHeight; } set { Override().TextHeight = value; } }
+    public double LineSpaceScale { get { return DimensionStyle.LineSpaceScale; } set { Override().LineSpaceScale = value; } }
     public double DimensionScale { get { return DimensionStyle.DimensionScale; } set { Override().DimensionScale = value; } }
     public Font Font { get { return DimensionStyle.Font; } set { Override().Font = value; } }
     public bool MaskEnabled { get { return DimensionStyle.DrawTextMask; } set { Override().DrawTextMask = value; } }
@@ -73,8 +74,19 @@ namespace Rhino.Geometry
     string m_text = string.Empty;
     public string PlainText { get { return m_text; } set { m_text = value ?? string.Empty; } }
     public string PlainTextWithFields => m_text;
-    /// <summary>The text in runs: here one run holding the whole text in the annotation's font.</summary>
-    public DocObjects.TextRun[] GetTextRuns() { return string.IsNullOrEmpty(m_text) ? new DocObjects.TextRun[0] : new[] { new DocObjects.TextRun(m_text, Font) }; }
+    /// <summary>The text in runs: one run per line in the annotation's font, with a paragraph run between lines.</summary>
+    public DocObjects.TextRun[] GetTextRuns()
+    {
+      if (string.IsNullOrEmpty(m_text)) return new DocObjects.TextRun[0];
+      var runs = new List<DocObjects.TextRun>();
+      var lines = m_text.Replace("\r\n", "\n").Split('\n');
+      for (int i = 0; i < lines.Length; i++)
+      {
+        if (i > 0) runs.Add(new DocObjects.TextRun(string.Empty, Font) { RunType = DocObjects.TextRunType.Paragraph });
+        if (lines[i].Length > 0) runs.Add(new DocObjects.TextRun(lines[i], Font));
+      }
+      return runs.ToArray();
+    }
     /// <summary>Sets the text from runs: string and field runs give their text, new lines and paragraphs a line break.</summary>
     public void SetTextRuns(System.Collections.Generic.IEnumerable<DocObjects.TextRun> runs)
     {
@@ -96,6 +108,17 @@ namespace Rhino.Geometry
     /// <summary>Lays the text out in lines of the format width. The stand-in keeps no text layout, and the text keeps its own paragraphs, as the host keeps its soft breaks out of the plain text.</summary>
     public void WrapText() { }
     public double TextRotationRadians { get; set; }
+    /// <summary>The width of the laid-out text in model units: its longest line in the annotation's font at its text height and scale.</summary>
+    public double TextModelWidth
+    {
+      get
+      {
+        double width = 0;
+        foreach (var line in (m_text ?? string.Empty).Replace("\r\n", "\n").Split('\n'))
+          width = Math.Max(width, TextOutlines.LineWidth(line, Font, TextHeight));
+        return width * DimensionScale;
+      }
+    }
 
     /// <summary>The scale annotations are drawn at: the style's dimension scale (model space).</summary>
     public static double GetDimensionScale(RhinoDoc doc, DimensionStyle dimstyle, Display.RhinoViewport vport)

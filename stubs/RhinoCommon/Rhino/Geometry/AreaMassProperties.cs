@@ -101,6 +101,25 @@ namespace Rhino.Geometry
       else { var s = closedPlanarCurve.Sample(1024); s.RemoveAt(s.Count - 1); pts = s; }
       return FromPolygons(new[] { pts });
     }
+    /// <summary>The area and centroid of several curves, meshes, breps, surfaces and hatches together.</summary>
+    public static AreaMassProperties Compute(IEnumerable<GeometryBase> geometry)
+    {
+      if (geometry == null) return null;
+      var parts = new List<AreaMassProperties>();
+      foreach (var g in geometry)
+      {
+        AreaMassProperties m = null;
+        if (g is Curve c) m = Compute(c); else if (g is Mesh me) m = Compute(me); else if (g is Brep b) m = Compute(b);
+        else if (g is Extrusion e) m = Compute(e.ToBrep()); else if (g is Surface s) m = Compute(s); else if (g is Hatch h) m = Compute(h);
+        if (m != null && m.Area > 0) parts.Add(m);
+      }
+      double area = parts.Sum(m => m.Area);
+      if (parts.Count == 0 || area <= 0) return null;
+      var centroid = new Point3d(parts.Sum(m => m.Area * m.Centroid.X) / area, parts.Sum(m => m.Area * m.Centroid.Y) / area, parts.Sum(m => m.Area * m.Centroid.Z) / area);
+      var second = new Vector3d(0, 0, 0);
+      foreach (var m in parts) second += m.m_originSecond;
+      return new AreaMassProperties(area, centroid) { m_originSecond = second };
+    }
     public static AreaMassProperties Compute(Mesh mesh)
     {
       if (mesh == null) return null;

@@ -57,6 +57,21 @@ namespace Rhino.Geometry
     public static Brep[] CreateFilletEdges(Brep brep, IEnumerable<int> edgeIndices, IEnumerable<double> startRadii, IEnumerable<double> endRadii, BlendType blendType, RailType railType, bool setbackFillets, double tolerance, double angleTolerance) { return null; }
     public bool IsSolid => m_faces.Count > 0 && EdgeLines().All(e => EdgeUseCount(e) == 2);
     public bool IsManifold => EdgeLines().All(e => EdgeUseCount(e) <= 2);
+    /// <summary>Whether the brep is manifold and its faces can be oriented alike: no edge is run the same way by two faces.</summary>
+    public bool IsOrientedManifold(out bool isManifold, out bool isOrientable)
+    {
+      isManifold = IsManifold;
+      var directed = new List<Line>();
+      isOrientable = true;
+      foreach (var f in m_faces)
+        for (int i = 0; i < f.Count && isOrientable; i++)
+        {
+          var l = new Line(f[i], f[(i + 1) % f.Count]);
+          if (directed.Any(d => d.From.EpsilonEquals(l.From, 1e-9) && d.To.EpsilonEquals(l.To, 1e-9))) isOrientable = false;
+          directed.Add(l);
+        }
+      return isManifold && isOrientable;
+    }
     public bool IsSurface => m_faces.Count == 1;
     public int FaceCount => m_faces.Count;
     /// <summary>The closest point on the faces (a planar polygon each).</summary>

@@ -211,6 +211,15 @@ namespace Rhino.Geometry
       return true;
     }
 
+    /// <summary>The frame at t whose normal (Z) is the tangent: X toward the centre of curvature (a perpendicular where the curve is straight).</summary>
+    public bool PerpendicularFrameAt(double t, out Plane plane)
+    {
+      plane = Plane.Unset;
+      if (!FrameAt(t, out var f)) return false;
+      plane = new Plane(f.Origin, f.YAxis, Vector3d.CrossProduct(f.XAxis, f.YAxis));
+      return true;
+    }
+
     public double[] DivideByCount(int segmentCount, bool includeEnds)
     {
       if (segmentCount < 1) return null;

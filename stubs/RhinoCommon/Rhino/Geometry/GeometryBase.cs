@@ -53,6 +53,11 @@ namespace Rhino.Geometry
     }
 
     public GeometryBase DuplicateShallow() { return DuplicateShallowCopy(); }
+    /// <summary>The geometry a native pointer (a handle from the host's native calls) stands for; the parent is not used here.</summary>
+    public static GeometryBase CreateGeometryHelper(IntPtr pGeometry, object parent)
+    {
+      return Runtime.Interop.CreateFromNativePointer(pGeometry);
+    }
     /// <summary>True when both are the same kind of geometry with the same defining points.</summary>
     public static bool GeometryEquals(GeometryBase first, GeometryBase second)
     {

@@ -6,7 +6,7 @@ namespace Rhino.Geometry
   [Serializable]
   public struct Line : IEquatable<Line>, Rhino.IEpsilonComparable<Line>
   {
-    Point3d m_from, m_to;
+    internal Point3d m_from, m_to;
     public Line(Point3d from, Point3d to) { m_from = from; m_to = to; }
     public Line(Point3d start, Vector3d span) { m_from = start; m_to = start + span; }
     public Line(Point3d start, Vector3d direction, double length)
@@ -77,5 +77,50 @@ namespace Rhino.Geometry
     public override int GetHashCode() { return m_from.GetHashCode() ^ (m_to.GetHashCode() * 397); }
     public bool EpsilonEquals(Line other, double epsilon) { return m_from.EpsilonEquals(other.m_from, epsilon) && m_to.EpsilonEquals(other.m_to, epsilon); }
     public override string ToString() { return string.Format("{0},{1}", m_from, m_to); }
+
+    /// <summary>A plane through the line with its origin at the start and its X axis along the line;
+    /// parallel to a world plane where one holds the line.</summary>
+    public bool TryGetPlane(out Plane plane)
+    {
+      plane = Plane.Unset;
+      if (!IsValid) return false;
+      var x = Direction; x.Unitize();
+      var y = Math.Abs(x * Vector3d.ZAxis) < 1.0 - RhinoMath.SqrtEpsilon ? Vector3d.CrossProduct(Vector3d.ZAxis, x) : Vector3d.CrossProduct(x, Vector3d.YAxis);
+      plane = new Plane(m_from, x, y);
+      return plane.IsValid;
+    }
+
+    /// <summary>The least-squares line through the points, spanning their projections on it.</summary>
+    public static bool TryFitLineToPoints(System.Collections.Generic.IEnumerable<Point3d> points, out Line fitLine)
+    {
+      fitLine = Unset;
+      if (points == null) return false;
+      var list = new System.Collections.Generic.List<Point3d>(points);
+      if (list.Count < 2) return false;
+      var c = Point3d.Origin;
+      foreach (var p in list) c += p;
+      c /= list.Count;
+      double xx = 0, xy = 0, xz = 0, yy = 0, yz = 0, zz = 0;
+      var far = Vector3d.Zero;
+      foreach (var p in list)
+      {
+        var d = p - c;
+        xx += d.X * d.X; xy += d.X * d.Y; xz += d.X * d.Z; yy += d.Y * d.Y; yz += d.Y * d.Z; zz += d.Z * d.Z;
+        if (d.Length > far.Length) far = d;
+      }
+      if (far.Length <= RhinoMath.ZeroTolerance) return false;
+      // The main axis of the points' spread, by power iteration from the farthest point.
+      var v = far; v.Unitize();
+      for (int i = 0; i < 100; i++)
+      {
+        var w = new Vector3d(xx * v.X + xy * v.Y + xz * v.Z, xy * v.X + yy * v.Y + yz * v.Z, xz * v.X + yz * v.Y + zz * v.Z);
+        if (!w.Unitize()) return false;
+        v = w;
+      }
+      double t0 = double.MaxValue, t1 = double.MinValue;
+      foreach (var p in list) { var t = (p - c) * v; t0 = Math.Min(t0, t); t1 = Math.Max(t1, t); }
+      fitLine = new Line(c + v * t0, c + v * t1);
+      return fitLine.IsValid;
+    }
   }
 }

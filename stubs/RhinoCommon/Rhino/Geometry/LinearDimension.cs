@@ -56,6 +56,11 @@ namespace Rhino.Geometry
       if (dimStyle != null) dim.DimensionStyleId = dimStyle.Id;
       return dim;
     }
+    /// <summary>Sets the two definition points and the dimension line point, in plane coordinates.</summary>
+    public void SetLocations(Point2d extensionLine1End, Point2d extensionLine2End, Point2d pointOnDimensionLine)
+    {
+      DefPoint1 = extensionLine1End; DefPoint2 = extensionLine2End; DimlinePoint = pointOnDimensionLine;
+    }
     public bool Get3dPoints(out Point3d extensionLine1End, out Point3d extensionLine2End, out Point3d arrowhead1End, out Point3d arrowhead2End, out Point3d dimlinepoint, out Point3d textpoint)
     {
       var p = Plane;

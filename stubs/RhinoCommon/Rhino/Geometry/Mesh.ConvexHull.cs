@@ -51,8 +51,10 @@ namespace Rhino.Geometry
       for (int i = 0; i < p.Length; i++)
       {
         if (i == i0 || i == i1 || i == i2 || i == i3) continue;
-        var visible = faces.Where(f => height(f, i) > tol).ToList();
-        if (visible.Count == 0) continue;
+        // A point within the tolerance of the hull is left out; one beyond it sees every face it is
+        // strictly above, so the faces it replaces stay one patch and the hull stays convex.
+        if (!faces.Any(f => height(f, i) > tol)) continue;
+        var visible = faces.Where(f => height(f, i) > RhinoMath.ZeroTolerance).ToList();
         // The horizon: edges of visible faces whose reverse is on no visible face.
         var edges = new HashSet<(int, int)>();
         foreach (var f in visible)

@@ -175,7 +175,7 @@ namespace Rhino.Geometry
       RemapNgonVertices(i => map[i]);
       if (m_normals.Count > 0) Normals.ComputeNormals();
     }
-    public bool UnifyNormals() { return true; }
+    public bool UnifyNormals() { return UnifyFaceOrientation(); }
     public void Flip(bool vertexNormals, bool faceNormals, bool faceOrientation)
     {
       if (faceOrientation) m_faces = m_faces.Select(f => f.Flip()).ToList();
@@ -269,7 +269,7 @@ namespace Rhino.Geometry
     public int CollapseFacesByByAspectRatio(double aspectRatio) { return CollapseFaces(fi => Faces.GetFaceAspectRatio(fi), 0, aspectRatio); }
 
     public Mesh Offset(double distance) { var m = DuplicateMesh(); m.Normals.ComputeNormals(); for (int i = 0; i < m.m_vertices.Count; i++) m.m_vertices[i] += new Vector3d(m.m_normals[i]) * distance; return m; }
-    public bool Reduce(int desiredPolygonCount, bool allowDistortion, int accuracy, bool normalizeSize) { return false; }
+    public bool Reduce(int desiredPolygonCount, bool allowDistortion, int accuracy, bool normalizeSize) { return Reduce(new ReduceMeshParameters { DesiredPolygonCount = desiredPolygonCount, AllowDistortion = allowDistortion, Accuracy = accuracy, NormalizeMeshSize = normalizeSize }, false); }
     public bool MatchEdges(double distance, bool rachet) { return false; }
 
     public double Area() { return Enumerable.Range(0, m_faces.Count).Sum(FaceArea); }

@@ -16,6 +16,7 @@ namespace Rhino.Geometry
     public static Point2d operator +(Point2d a, Point2d b) { return new Point2d(a.X + b.X, a.Y + b.Y); }
     public static Point2d operator *(double t, Point2d p) { return new Point2d(p.X * t, p.Y * t); }
     public static Point2d operator +(Point2d a, Vector2d b) { return new Point2d(a.X + b.X, a.Y + b.Y); }
+    public static Point2d operator -(Point2d a, Vector2d b) { return new Point2d(a.X - b.X, a.Y - b.Y); }
     public static Vector2d operator -(Point2d a, Point2d b) { return new Vector2d(a.X - b.X, a.Y - b.Y); }
     public static Point2d operator *(Point2d p, double t) { return new Point2d(p.X * t, p.Y * t); }
     public static Point2d operator /(Point2d p, double t) { return new Point2d(p.X / t, p.Y / t); }

@@ -9,6 +9,10 @@ namespace Rhino.Geometry
   {
     public double X, Y, Z;
     public Point3d(double x, double y, double z) { X = x; Y = y; Z = z; }
+    // The host's own code names the coordinates by their field names.
+    internal double m_x { get { return X; } set { X = value; } }
+    internal double m_y { get { return Y; } set { Y = value; } }
+    internal double m_z { get { return Z; } set { Z = value; } }
     public Point3d(Point3d point) { X = point.X; Y = point.Y; Z = point.Z; }
     public Point3d(Vector3d vector) { X = vector.X; Y = vector.Y; Z = vector.Z; }
     public Point3d(Point3f point) { X = point.X; Y = point.Y; Z = point.Z; }

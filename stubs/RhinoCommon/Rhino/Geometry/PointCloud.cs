@@ -34,6 +34,10 @@ namespace Rhino.Geometry
       }
       return pc;
     }
+    public Mesh ShrinkWrap(ShrinkWrapParameters parameters)
+    {
+      return Mesh.ShrinkWrap(this, parameters, System.Threading.CancellationToken.None);
+    }
     public PointCloud(PointCloud other)
     {
       m_points.AddRange(other.m_points); m_normals.AddRange(other.m_normals); m_colors.AddRange(other.m_colors);
@@ -86,6 +90,8 @@ namespace Rhino.Geometry
     }
     public void ClearColors() { m_colors.Clear(); }
     public void ClearNormals() { m_normals.Clear(); }
+    public void ClearPointValues() { m_values.Clear(); }
+    public void ClearHiddenFlags() { m_hidden.Clear(); }
     /// <summary>Points on the positive side of the plane (or on it) go to above, the others to below.</summary>
     public bool Split(Plane plane, out PointCloud above, out PointCloud below)
     {

@@ -9,5 +9,13 @@ namespace Rhino.Geometry
     public int SmoothingIterations { get; set; }
     public int PolygonOptimization { get; set; } = 10;
     public bool PreserveColors { get; set; }
+    public bool InflateVerticesAndPoints { get; set; }
+
+    /// <summary>Named values of <see cref="PolygonOptimization"/>.</summary>
+    public static class PolygonOptimizationLevel
+    {
+      public const int Default = 10;
+      public const int AggressiveOnPoints = 20;
+    }
   }
 }

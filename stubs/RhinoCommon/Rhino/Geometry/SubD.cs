@@ -62,6 +62,23 @@ namespace Rhino.Geometry
       }
       return result.ToArray();
     }
+    /// <summary>The control net's edges as vertex index pairs (each edge once), in the order of DuplicateEdgeCurves.</summary>
+    internal List<(int From, int To)> NetEdges()
+    {
+      var seen = new HashSet<(int, int)>();
+      var result = new List<(int, int)>();
+      if (m_net == null) return result;
+      foreach (var f in m_net.m_faces)
+      {
+        var idx = f.IsQuad ? new[] { f.A, f.B, f.C, f.D } : new[] { f.A, f.B, f.C };
+        for (int i = 0; i < idx.Length; i++)
+        {
+          int a = idx[i], b = idx[(i + 1) % idx.Length];
+          if (seen.Add((Math.Min(a, b), Math.Max(a, b)))) result.Add((a, b));
+        }
+      }
+      return result;
+    }
     public bool SurfaceMeshCacheExists(bool textureCoordinatesExist, bool curvatureExists, bool colorsExist) { return false; }
     public bool IsSolid => m_net != null && m_net.IsClosed;
     public Collections.SubDVertexList Vertices => new Collections.SubDVertexList(this);
@@ -78,7 +95,8 @@ namespace Rhino.Geometry
         case ComponentIndexType.SubdFace: count = FaceCount; break;
         default: return null;
       }
-      return componentIndex.Index >= 0 && componentIndex.Index < count ? new SubDComponent(componentIndex) : null;
+      if (componentIndex.Index < 0 || componentIndex.Index >= count) return null;
+      return componentIndex.ComponentIndexType == ComponentIndexType.SubdEdge ? new SubDEdge(this, componentIndex.Index) : new SubDComponent(componentIndex);
     }
     /// <summary>The closest point on the control net (the limit surface is not evaluated); false when none lies within maximumDistance (0: no limit).</summary>
     public bool ClosestPoint(Point3d point, out Point3d closestPoint, out SubDComponentParameter sdComponentParameter, double maximumDistance)

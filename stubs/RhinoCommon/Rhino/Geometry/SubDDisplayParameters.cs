@@ -11,6 +11,7 @@ namespace Rhino.Geometry
       UnsetDensity = 0,
       ExtraCoarse = 1,
       Coarse = 2,
+      CoarseDensity = Coarse,
       Medium = 3,
       Fine = 4,
       ExtraFine = 5,

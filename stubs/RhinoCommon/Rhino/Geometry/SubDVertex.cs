@@ -19,5 +19,14 @@ namespace Rhino.Geometry
     public SubDVertex Previous => m_index > 0 ? new SubDVertex(m_parent, m_index - 1) : null;
     public int EdgeCount => m_parent.m_net.Vertices.GetConnectedVertices(m_index).Length;
     public int FaceCount => m_parent.m_net.Vertices.GetVertexFaces(m_index).Length;
+    /// <summary>The i-th edge at the vertex (to its i-th connected vertex); null when there is none.</summary>
+    public SubDEdge EdgeAt(int i)
+    {
+      var others = m_parent.m_net.Vertices.GetConnectedVertices(m_index);
+      if (i < 0 || i >= others.Length) return null;
+      var edges = m_parent.NetEdges();
+      int k = edges.FindIndex(e => (e.From == m_index && e.To == others[i]) || (e.To == m_index && e.From == others[i]));
+      return k < 0 ? null : new SubDEdge(m_parent, k);
+    }
   }
 }

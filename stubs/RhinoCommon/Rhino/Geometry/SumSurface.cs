@@ -22,6 +22,12 @@ namespace Rhino.Geometry
     {
       return m_a.PointAt(u) + (m_b.PointAt(v) - m_b.PointAtStart);
     }
+    /// <summary>A one-face brep; breps hold polygon faces, so the face runs through the surface's four corners.</summary>
+    public override Brep ToBrep()
+    {
+      Interval u = Domain(0), v = Domain(1);
+      return new Brep(new[] { new[] { Evaluate(u.T0, v.T0), Evaluate(u.T1, v.T0), Evaluate(u.T1, v.T1), Evaluate(u.T0, v.T1) } });
+    }
     internal override void ApplyTransform(Transform xform)
     {
       m_a.Transform(xform);

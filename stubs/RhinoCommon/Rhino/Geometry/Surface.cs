@@ -17,6 +17,13 @@ namespace Rhino.Geometry
     /// <summary>The point at (u, v).</summary>
     internal abstract Point3d Evaluate(double u, double v);
 
+    /// <summary>The profile swept along the vector: a sum surface of the profile and a line.</summary>
+    public static Surface CreateExtrusion(Curve profile, Vector3d direction)
+    {
+      if (profile == null || !direction.IsValid || direction.IsZero) return null;
+      return SumSurface.Create(profile, new LineCurve(profile.PointAtStart, profile.PointAtStart + direction));
+    }
+
     public Point3d PointAt(double u, double v) { return Evaluate(u, v); }
     /// <summary>The curvature at (u, v); null where the surface has no normal there.</summary>
     public SurfaceCurvature CurvatureAt(double u, double v)
@@ -70,6 +77,8 @@ namespace Rhino.Geometry
       return frame.IsValid;
     }
     public virtual bool IsClosed(int direction) { return false; }
+    /// <summary>A surface is solid when it closes in both directions (a sphere, a torus).</summary>
+    public bool IsSolid => IsClosed(0) && IsClosed(1);
     /// <summary>The number of spans in the direction: one for a surface without knots.</summary>
     public virtual int SpanCount(int direction) { return 1; }
     /// <summary>True when the side (0 south, 1 east, 2 north, 3 west) collapses to a point.</summary>

@@ -186,6 +186,29 @@ namespace Rhino.Input
     }
 
     /// <summary>Center and a corner (or a number for the radius) of a polygon in the active construction plane.</summary>
+    /// <summary>Points picked one after another until Enter; the Close option (from the third point) ends on the first.</summary>
+    public static Result GetPolyline(out Polyline polyline)
+    {
+      polyline = null;
+      var points = new List<Point3d>();
+      var gp = new GetPoint();
+      for (; ; )
+      {
+        gp.ClearCommandOptions();
+        gp.SetCommandPrompt(points.Count == 0 ? "Start of polyline" : "Next point of polyline");
+        gp.AcceptNothing(points.Count > 0);
+        int close = points.Count >= 3 ? gp.AddOption("Close") : -1;
+        var res = gp.Get();
+        if (res == GetResult.Point) { points.Add(gp.Point()); continue; }
+        if (res == GetResult.Option && gp.OptionIndex() == close) { points.Add(points[0]); break; }
+        if (res == GetResult.Nothing) break;
+        return gp.CommandResult() == Result.Success ? Result.Cancel : gp.CommandResult();
+      }
+      if (points.Count < 2) return Result.Cancel;
+      polyline = new Polyline(points);
+      return Result.Success;
+    }
+
     public static Result GetPolygon(bool useActiveLayerLinetype, ref int numberSides, ref bool inscribed, out Polyline polyline)
     {
       polyline = null;

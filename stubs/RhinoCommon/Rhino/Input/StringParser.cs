@@ -7,7 +7,7 @@ namespace Rhino.Input
 {
   public static class StringParser
   {
-    public static int ParseNumber(string expression, int maxCount, StringParserSettings settingsIn, out StringParserSettings settingsOut, out double answer)
+    public static int ParseNumber(string expression, int maxCount, StringParserSettings settingsIn, ref StringParserSettings settingsOut, out double answer)
     {
       settingsOut = settingsIn ?? StringParserSettings.DefaultParseSettings;
       answer = RhinoMath.UnsetValue;

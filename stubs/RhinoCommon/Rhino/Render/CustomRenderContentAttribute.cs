@@ -21,5 +21,8 @@ namespace Rhino.Render
     public bool IsElevated { get; set; }
     public bool IsBuiltIn { get; set; }
     public bool IsPrivate { get; set; }
+    public bool IsLinear { get; set; }
+    public bool IsHdrCapable { get; set; }
+    public bool IsNormalMap { get; set; }
   }
 }

@@ -142,14 +142,21 @@ namespace Rhino.Render
     void RaiseChanged(ChangeContexts cc)
     {
       var top = TopLevelParent;
-      if (top.DocumentOwner != null) ContentChanged?.Invoke(top, new RenderContentChangedEventArgs(top, cc));
+      if (top.DocumentOwner == null) return;
+      // The event carries a copy of the content as it stood at its previous event.
+      var before = top.m_before;
+      top.m_before = top.MakeCopy();
+      ContentChanged?.Invoke(top, new RenderContentChangedEventArgs(top, cc, before));
     }
 
     public static event EventHandler<RenderContentChangedEventArgs> ContentChanged;
     public static event EventHandler<RenderContentEventArgs> ContentAdded;
+    public static event EventHandler<RenderContentEventArgs> ContentDeleting;
     public static event EventHandler<RenderContentEventArgs> ContentDeleted;
     public static event EventHandler<RenderContentEventArgs> ContentReplaced;
-    internal static void RaiseAdded(RenderContent c) { ContentAdded?.Invoke(c, new RenderContentEventArgs(c)); }
+    RenderContent m_before;
+    internal static void RaiseAdded(RenderContent c) { c.m_before = c.MakeCopy(); ContentAdded?.Invoke(c, new RenderContentEventArgs(c)); }
+    internal static void RaiseDeleting(RenderContent c) { ContentDeleting?.Invoke(c, new RenderContentEventArgs(c)); }
     /// <summary>A new content of the kind the type id names, added to the document; the stand-in makes textures only
     /// (the ids of <see cref="ContentUuids"/> named "...TextureType"), any other id gives null.</summary>
     public static RenderContent Create(RhinoDoc doc, Guid typeId)

@@ -18,6 +18,8 @@ namespace Rhino.Render
     NameTypeSection = 0x0200,
     ModalEditing = 0x0400,
     DynamicFields = 0x0800,
-    NoFile = 0x1000
+    NoFile = 0x1000,
+    LocalMapping = LocalTextureMapping,
+    StandardPageFlowTexture = 0x2000
   }
 }

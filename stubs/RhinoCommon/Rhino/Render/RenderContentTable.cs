@@ -26,7 +26,9 @@ namespace Rhino.Render
     }
     public bool Remove(T content)
     {
-      if (content == null || !m_items.Remove(content)) return false;
+      if (content == null || !m_items.Contains(content)) return false;
+      RenderContent.RaiseDeleting(content);
+      m_items.Remove(content);
       RenderContent.RaiseDeleted(content);
       content.DocumentOwner = null;
       return true;

@@ -5,7 +5,7 @@ using Rhino.Display;
 
 namespace Rhino.Render
 {
-  public abstract class RenderMaterial : RenderContent
+  public abstract partial class RenderMaterial : RenderContent
   {
     public static Guid PlasticMaterialGuid => new Guid("b2a9c4e1-3f6d-4a8b-9c0e-1d2f3a4b5c6d");
     public static Guid PlasterMaterialGuid => new Guid("a9af31a5-4bea-4a4c-a1d5-b9b5a0b1a7f3");

@@ -8,7 +8,7 @@ namespace Rhino.Render
   public class RenderSettings : Runtime.CommonObject
   {
     public enum EnvironmentUsage { Background = 0, Reflection = 1, Skylighting = 2 }
-    public enum EnvironmentPurpose { Standard = 0, ForBackground = 1, ForReflectionAndRefraction = 2, ForLighting = 3 }
+    public enum EnvironmentPurpose { Standard = 0, ForBackground = 1, ForReflectionAndRefraction = 2, ForLighting = 3, ForRendering = 4 }
 
     readonly RhinoDoc m_doc;
     readonly Dictionary<EnvironmentUsage, Guid> m_environment_ids = new Dictionary<EnvironmentUsage, Guid>();

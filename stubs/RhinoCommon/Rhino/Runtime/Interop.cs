@@ -33,6 +33,22 @@ namespace Rhino.Runtime
       return brep?.DuplicateBrep();
     }
 
+    /// <summary>The geometry a native pointer (a handle from the host's native calls) stands for; the handle is released.</summary>
+    public static Geometry.GeometryBase CreateFromNativePointer(IntPtr pGeometry)
+    {
+      if (pGeometry == IntPtr.Zero) return null;
+      var handle = GCHandle.FromIntPtr(pGeometry);
+      var geometry = handle.Target as Geometry.GeometryBase;
+      handle.Free();
+      return geometry;
+    }
+
+    /// <summary>A handle to the geometry, read back by the host's native calls.</summary>
+    public static IntPtr NativeGeometryConstPointer(Geometry.GeometryBase geometry)
+    {
+      return geometry == null ? IntPtr.Zero : GCHandle.ToIntPtr(GCHandle.Alloc(geometry));
+    }
+
     public static Display.ViewCaptureSettings ViewCaptureFromPointer(IntPtr ptr)
     {
       return ptr == IntPtr.Zero ? null : GCHandle.FromIntPtr(ptr).Target as Display.ViewCaptureSettings;

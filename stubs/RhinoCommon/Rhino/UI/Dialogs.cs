@@ -10,6 +10,8 @@ namespace Rhino.UI
       RhinoApp.WriteLine("Host stand-in, version " + RhinoApp.Version);
     }
 
+    /// <summary>A message box with an OK button.</summary>
+    public static ShowMessageResult ShowMessage(string message, string title) { return ShowMessage(message, title, ShowMessageButton.OK, ShowMessageIcon.None); }
     /// <summary>A message box (an Eto one) that answers with the button it was closed with.</summary>
     public static ShowMessageResult ShowMessage(string message, string title, ShowMessageButton buttons, ShowMessageIcon icon)
     {

@@ -27,6 +27,10 @@ namespace Rhino.UI
     Curve m_constraint;
     /// <summary>Keeps the grip on the curve while it is dragged.</summary>
     public bool Constrain(Curve curve) { m_constraint = curve; return curve != null; }
+    public bool Constrain(Line line) { return Constrain(new LineCurve(line)); }
+    public bool Constrain(Circle circle) { return Constrain(new ArcCurve(circle)); }
+    /// <summary>True to show the object-snap cursors while the grip is dragged.</summary>
+    public bool OnObjectCursorsEnabled { get; set; } = true;
 
     /// <summary>Drags the grip to the point (on the constraint curve, when there is one), as a press, a move and a release of the left button over it.</summary>
     public void PerformDrag(Point3d newLocation)

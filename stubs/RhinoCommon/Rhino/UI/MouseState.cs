@@ -14,5 +14,7 @@ namespace Rhino.UI
     public Display.RhinoView View => Viewport?.ParentView ?? RhinoDoc.ActiveDoc?.Views.ActiveView;
     /// <summary>True when the pointer is over the object the state is handed to.</summary>
     public bool IsOver { get; set; }
+    /// <summary>True when the mouse is over the model point: the stand-in host has no screen, so when the state says it is over.</summary>
+    public bool IsMouseOver(Geometry.Point3d point) { return IsOver; }
   }
 }

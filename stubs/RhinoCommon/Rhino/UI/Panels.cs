@@ -30,6 +30,8 @@ namespace Rhino.UI
     public static void RegisterPanel(PlugIns.PlugIn plugIn, Type panelType, string caption, System.Drawing.Icon icon, PanelType panelType1)
     {
       if (panelType == null) throw new ArgumentNullException(nameof(panelType));
+      // a panel registered again keeps its registration (and the documents it shows in)
+      if (s_panels.TryGetValue(PanelId(panelType), out var registered) && registered.Type == panelType) return;
       s_panels[PanelId(panelType)] = new Registration { PlugIn = plugIn, Type = panelType, Caption = caption, Kind = panelType1 };
     }
     public static void RegisterPanel(PlugIns.PlugIn plugIn, Type panelType, string caption, System.Reflection.Assembly iconAssembly, string iconResourceId, PanelType panelType1)

@@ -9,6 +9,13 @@ namespace Rhino.UI
     public static string ProgressLabel { get; private set; } = string.Empty;
     public static int ProgressPosition => s_position;
     public static bool ProgressVisible => s_visible;
+    /// <summary>The point, distance and number panes, as last set.</summary>
+    public static Geometry.Point3d PointPane { get; private set; }
+    public static double DistancePane { get; private set; }
+    public static double NumberPane { get; private set; }
+    public static void SetPointPane(Geometry.Point3d point) { PointPane = point; }
+    public static void SetDistancePane(double distance) { DistancePane = distance; }
+    public static void SetNumberPane(double number) { NumberPane = number; }
 
     public static int ShowProgressMeter(int lowerLimit, int upperLimit, string label, bool embedLabel, bool showPercentComplete) { return ShowProgressMeter(0, lowerLimit, upperLimit, label, embedLabel, showPercentComplete); }
     public static int ShowProgressMeter(uint docSerialNumber, int lowerLimit, int upperLimit, string label, bool embedLabel, bool showPercentComplete)
@@ -25,6 +32,7 @@ namespace Rhino.UI
       s_position = System.Math.Max(s_lower, System.Math.Min(s_upper, p));
       return s_position;
     }
+    public static int UpdateProgressMeter(uint docSerialNumber, string label, int position, bool absolute) { ProgressLabel = label ?? string.Empty; return UpdateProgressMeter(docSerialNumber, position, absolute); }
     public static int UpdateProgressMeter(string label, int position, bool absolute) { ProgressLabel = label ?? string.Empty; return UpdateProgressMeter(0u, position, absolute); }
     public static void HideProgressMeter() { s_visible = false; }
     public static void HideProgressMeter(uint docSerialNumber) { s_visible = false; }

@@ -27,6 +27,8 @@ namespace Rhino.UI
       RaisePropertyChanged(propertyName);
       return true;
     }
+    /// <summary>The same as SetProperty(value, ref field), with the field first.</summary>
+    protected bool SetProperty<T>(ref T field, T value, [CallerMemberName] string propertyName = null) { return SetProperty(value, ref field, propertyName); }
     protected bool SetProperty<T>(T currentValue, T newValue, System.Action<T> setter, [CallerMemberName] string propertyName = null)
     {
       if (EqualityComparer<T>.Default.Equals(currentValue, newValue)) return false;

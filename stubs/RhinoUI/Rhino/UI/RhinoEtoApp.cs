@@ -9,7 +9,8 @@ namespace Rhino.UI
     public static Window MainWindow => s_main ?? (s_main = new Form { Title = "Host" });
     public static Window MainWindowForDocument(RhinoDoc doc) { return MainWindow; }
     public static Window MainWindowForDocument(uint documentSerialNumber) { return MainWindow; }
-    public static Window MainWindowForOwner(object owner) { return MainWindow; }
+    /// <summary>The window that owns dialogs opened with no other owner.</summary>
+    public static Window MainWindowForOwner => MainWindow;
     public static Window DocumentPropertiesWindowForPage(object page) { return MainWindow; }
   }
 }

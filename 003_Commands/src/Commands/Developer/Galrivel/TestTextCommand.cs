@@ -1,4 +1,3 @@
-using CreateTools;
 using Eto.Forms;
 using Rhino;
 using Rhino.Commands;

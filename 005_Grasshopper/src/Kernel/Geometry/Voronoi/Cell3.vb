@@ -120,15 +120,15 @@ Public Class Cell3
 
 #Region "Static Methods"
 
-  Public Shared Function MidPlane(A As Point3d, B As Point3d) As Plane
+  Public Shared Function MidPlane(A As Point3d, B As Point3d) As Rhino.Geometry.Plane
     If A = B Then
       ' Equal points give no normal, so Plane.Unset is returned.
-      Return Plane.Unset
+      Return Rhino.Geometry.Plane.Unset
     End If
 
     Dim midPt As Point3d = 0.5 * (A + B)
     Dim normal As Vector3d = B - A
-    Return New Plane(midPt, normal)
+    Return New Rhino.Geometry.Plane(midPt, normal)
   End Function
 
 #End Region
@@ -142,7 +142,7 @@ Public Class Cell3
 
     ' MidPlane(pt, centre) points the normal from pt toward the centre, so positive distances lie
     ' on the centre's side, and every slice keeps that side.
-    Dim mid_plane As Plane = MidPlane(pt, Me.m_center)
+    Dim mid_plane As Rhino.Geometry.Plane = MidPlane(pt, Me.m_center)
     Slice(mid_plane)
   End Sub
 
@@ -153,7 +153,7 @@ Public Class Cell3
   Public Sub Slice(pt As Point3d())
     'Make mid-planes
     Dim dim_dist_sort(pt.Length - 1) As Double
-    Dim mid_plane_arr(pt.Length - 1) As Plane
+    Dim mid_plane_arr(pt.Length - 1) As Rhino.Geometry.Plane
 
     Dim count As Integer = -1
     For i As Integer = 0 To pt.Length - 1
@@ -180,7 +180,7 @@ Public Class Cell3
     Next
   End Sub
 
-  Public Sub Slice(section As Plane)
+  Public Sub Slice(section As Rhino.Geometry.Plane)
     Dim pos As Boolean = True
     Dim neg As Boolean = True
 
@@ -269,7 +269,7 @@ Public Class Cell3
     Return
   End Sub
 
-  Private Function SliceFacet(facet As Cell3Facet, section As Plane, lines As List(Of Line)) As Cell3Facet
+  Private Function SliceFacet(facet As Cell3Facet, section As Rhino.Geometry.Plane, lines As List(Of Line)) As Cell3Facet
 
     Dim dist As Double = section.DistanceTo(facet.MidPoint)
 

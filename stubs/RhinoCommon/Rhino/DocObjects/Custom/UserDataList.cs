@@ -10,6 +10,7 @@ namespace Rhino.DocObjects.Custom
     readonly List<UserData> m_items = new List<UserData>();
     internal UserDataList() { }
     public int Count => m_items.Count;
+    public UserData this[int index] => m_items[index];
     /// <summary>Attaches the data; a piece already attached is not added twice.</summary>
     public bool Add(UserData userdata)
     {

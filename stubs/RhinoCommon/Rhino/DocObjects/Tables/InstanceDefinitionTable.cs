@@ -80,6 +80,8 @@ namespace Rhino.DocObjects.Tables
     {
       return m_items.FirstOrDefault(d => d.Id == instanceId && (!ignoreDeletedInstanceDefinitions || !d.IsDeleted));
     }
+    /// <summary>The index of the definition with the id; -1 when there is none.</summary>
+    public int InstanceDefinitionIndex(Guid instanceId, bool ignoreDeletedInstanceDefinitions) { return Find(instanceId, ignoreDeletedInstanceDefinitions)?.Index ?? -1; }
     public InstanceDefinition[] GetList(bool ignoreDeleted) { return m_items.Where(d => !ignoreDeleted || !d.IsDeleted).ToArray(); }
 
     public bool Modify(InstanceDefinition idef, string newName, string newDescription, bool quiet) { return idef != null && Modify(idef.Index, newName, newDescription, quiet); }

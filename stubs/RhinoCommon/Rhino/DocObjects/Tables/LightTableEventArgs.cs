@@ -5,7 +5,7 @@ namespace Rhino.DocObjects.Tables
 {
   public class LightTableEventArgs : EventArgs
   {
-    internal LightTableEventArgs(RhinoDoc doc, LightTableEventType eventType, int index, Geometry.Light oldState, Geometry.Light newState)
+    internal LightTableEventArgs(RhinoDoc doc, LightTableEventType eventType, int index, Geometry.Light oldState, LightObject newState)
     {
       Document = doc; EventType = eventType; LightIndex = index; OldState = oldState; NewState = newState;
     }
@@ -15,7 +15,8 @@ namespace Rhino.DocObjects.Tables
     public int LightIndex { get; }
     public int Index => LightIndex;
     public Geometry.Light OldState { get; }
-    public Geometry.Light NewState { get; }
+    /// <summary>The light as it now stands in the document.</summary>
+    public LightObject NewState { get; }
     public Geometry.Light OldSettings => OldState;
   }
 }

@@ -49,6 +49,26 @@ namespace Rhino.DocObjects.Tables
     /// <summary>Deletes the linetypes it can and gives how many were deleted.</summary>
     public int Delete(IEnumerable<int> indices, bool quiet) { return indices.ToArray().Count(i => Delete(i, quiet)); }
     public override bool Delete(int index, bool quiet) { if (index == CurrentLinetypeIndex) return false; return base.Delete(index, quiet); }
+    /// <summary>A linetype name not yet used in the table ("Linetype 01", "Linetype 02"...).</summary>
+    public string GetUnusedLinetypeName()
+    {
+      for (int i = 1; ; i++) { var n = "Linetype " + i.ToString("00", System.Globalization.CultureInfo.InvariantCulture); if (FindName(n) == null) return n; }
+    }
+    /// <summary>Adds the program's default linetypes that the table lacks; one the user deleted stays deleted unless
+    /// ignoreDeleted is true, which brings it back.</summary>
+    public void LoadDefaultLinetypes(bool ignoreDeleted)
+    {
+      foreach (var lt in new[] { Linetype.Border, Linetype.Center, Linetype.DashDot, Linetype.Dashed, Linetype.Dots, Linetype.Hidden })
+      {
+        if (FindName(lt.Name) != null) continue;
+        if (m_items.Any(x => x.IsDeleted && string.Equals(x.DeletedName ?? x.Name, lt.Name, StringComparison.OrdinalIgnoreCase)))
+        {
+          if (ignoreDeleted) Undelete(m_items.First(x => x.IsDeleted && string.Equals(x.DeletedName ?? x.Name, lt.Name, StringComparison.OrdinalIgnoreCase)).Index);
+          continue;
+        }
+        AddComponent(lt);
+      }
+    }
     /// <summary>The linetype index an object uses, following its attributes to its layer.</summary>
     public int LinetypeIndexForObject(RhinoObject rhinoObject)
     {

@@ -46,6 +46,13 @@ namespace Rhino.DocObjects.Tables
       var obj = RhinoObject.Create(geometry);
       return AddRhinoObject(obj, attributes);
     }
+    /// <summary>Adds the geometry with the history record (reference: a reference object, kept as any other).</summary>
+    public Guid Add(GeometryBase geometry, ObjectAttributes attributes, HistoryRecord history, bool reference)
+    {
+      var id = Add(geometry, attributes);
+      if (history != null && FindId(id) is RhinoObject obj) obj.SetHistory(history);
+      return id;
+    }
     /// <summary>Adds a plug-in defined object (one with geometry) to the document.</summary>
     public void AddRhinoObject(Custom.CustomCurveObject curveObject) { if (curveObject?.Geometry != null) AddRhinoObject(curveObject, null); }
     public void AddRhinoObject(Custom.CustomPointObject pointObject) { if (pointObject?.Geometry != null) AddRhinoObject(pointObject, null); }
@@ -106,6 +113,13 @@ namespace Rhino.DocObjects.Tables
     public Guid AddArc(Arc arc) { return Add(new ArcCurve(arc), null); }
     public Guid AddArc(Arc arc, ObjectAttributes attributes) { return Add(new ArcCurve(arc), attributes); }
     public Guid AddInstanceObject(int instanceDefinitionIndex, Transform instanceXform) { return AddInstanceObject(instanceDefinitionIndex, instanceXform, null); }
+    /// <summary>Adds the block instance with the history record (reference: a reference object, which the stand-in document keeps as any other).</summary>
+    public Guid AddInstanceObject(int instanceDefinitionIndex, Transform instanceXform, ObjectAttributes attributes, HistoryRecord history, bool reference)
+    {
+      var id = AddInstanceObject(instanceDefinitionIndex, instanceXform, attributes);
+      if (history != null && FindId(id) is RhinoObject obj) obj.SetHistory(history);
+      return id;
+    }
     public Guid AddInstanceObject(int instanceDefinitionIndex, Transform instanceXform, ObjectAttributes attributes)
     {
       var idef = m_doc.InstanceDefinitions.FindIndex(instanceDefinitionIndex);
@@ -137,6 +151,13 @@ namespace Rhino.DocObjects.Tables
     public Guid AddExtrusion(Extrusion extrusion, ObjectAttributes attributes) { return Add(extrusion, attributes); }
     public Guid AddCentermark(Centermark centermark, ObjectAttributes attributes) { return Add(centermark, attributes); }
     public Guid AddLeader(Leader leader, ObjectAttributes attributes) { return Add(leader, attributes); }
+    /// <summary>Adds the leader with the history record (reference: a reference object, which the stand-in document keeps as any other).</summary>
+    public Guid AddLeader(Leader leader, ObjectAttributes attributes, HistoryRecord history, bool reference)
+    {
+      var id = Add(leader, attributes);
+      if (history != null && FindId(id) is RhinoObject obj) obj.SetHistory(history);
+      return id;
+    }
     public Guid AddLinearDimension(LinearDimension dimension) { return AddLinearDimension(dimension, null); }
     public Guid AddLinearDimension(LinearDimension dimension, ObjectAttributes attributes) { return Add(dimension, attributes); }
     public Guid AddAngularDimension(AngularDimension dimension, ObjectAttributes attributes) { return Add(dimension, attributes); }

@@ -39,6 +39,19 @@ namespace Rhino.Geometry.Collections
       m_mesh.m_faces = m_mesh.m_faces.Where(f => f.IsValid(m_mesh.m_vertices.Count) && m_mesh.FaceArea(m_mesh.m_faces.IndexOf(f)) > 0).ToList();
       return n - Count;
     }
+    /// <summary>Takes out each face that repeats an earlier one (same vertex locations) and returns them as a mesh, or null when none.</summary>
+    public Mesh ExtractDuplicateFaces()
+    {
+      var seen = new HashSet<string>();
+      var dups = new List<int>();
+      for (int fi = 0; fi < Count; fi++)
+        if (!seen.Add(string.Join(",", m_mesh.m_faces[fi].Indices().Select(m_mesh.TopologyIndex).Distinct().OrderBy(i => i)))) dups.Add(fi);
+      if (dups.Count == 0) return null;
+      var extracted = new Mesh { m_vertices = new List<Point3d>(m_mesh.m_vertices), m_faces = dups.Select(i => m_mesh.m_faces[i]).ToList() };
+      extracted.Compact();
+      DeleteFaces(dups, false);
+      return extracted;
+    }
     public bool ConvertQuadsToTriangles()
     {
       bool any = false;

@@ -8,6 +8,8 @@ namespace Rhino.Geometry.Collections
   {
     readonly Mesh m_mesh;
     internal MeshTopologyVertexList(Mesh mesh) { m_mesh = mesh; }
+    /// <summary>The number of distinct vertex positions.</summary>
+    public int Count { get { int n = 0; for (int i = 0; i < m_mesh.m_vertices.Count; i++) if (m_mesh.TopologyIndex(i) == i) n++; return n; } }
     /// <summary>The position of a topology vertex.</summary>
     public Point3f this[int topologyVertexIndex] => (Point3f)m_mesh.m_vertices[topologyVertexIndex];
     /// <summary>The positions of the topology vertices, each once.</summary>

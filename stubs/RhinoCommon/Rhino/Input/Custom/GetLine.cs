@@ -4,9 +4,12 @@ using Rhino.Geometry;
 
 namespace Rhino.Input.Custom
 {
-  public class GetLine
+  public class GetLine : System.IDisposable
   {
     public GetLine() { }
+    /// <summary>With CPlaneNormalVector, Enter at the second point takes the construction plane's normal from the first.</summary>
+    public GetLineMode GetLineMode { get; set; }
+    public void Dispose() { }
     public bool AcceptZeroLengthLine { get; set; }
     public string FirstPointPrompt { get; set; } = "Start of line";
     public string SecondPointPrompt { get; set; } = "End of line";
@@ -27,7 +30,15 @@ namespace Rhino.Input.Custom
       for (; ; )
       {
         var g2 = new GetPoint(); g2.SetCommandPrompt(SecondPointPrompt); g2.SetBasePoint(a, true);
-        if (g2.Get() != GetResult.Point) return g2.CommandResult();
+        bool normal = GetLineMode == GetLineMode.CPlaneNormalVector;
+        g2.AcceptNothing(normal);
+        var got = g2.Get();
+        if (normal && got == GetResult.Nothing)
+        {
+          line = new Line(a, a + RhinoDoc.ActiveDoc.Views.ActiveView.ActiveViewport.ConstructionPlane().Normal);
+          return Result.Success;
+        }
+        if (got != GetResult.Point) return g2.CommandResult();
         var b = g2.Point();
         if (!AcceptZeroLengthLine && a.DistanceTo(b) <= RhinoMath.ZeroTolerance) { RhinoApp.WriteLine("The line has no length."); continue; }
         line = new Line(a, b);

@@ -95,7 +95,7 @@ namespace Rhino.Input.Custom
     GetResult GetMultipleCore(int minimumNumber, int maximumNumber)
     {
       var doc = RhinoDoc.ActiveDoc;
-      m_picked.Clear();
+      if (m_clear_on_entry) m_picked.Clear();
       m_was_preselected = false;
       if (m_preselect)
       {

@@ -5,5 +5,7 @@ namespace Rhino.Input.Custom
   {
     public GetOption() { }
     public GetResult Get() { return Read(item => GetResult.NoResult); }
+    /// <summary>The point typed when points are accepted.</summary>
+    public Geometry.Point3d Point() { return m_point; }
   }
 }

@@ -9,6 +9,9 @@ namespace Rhino.Input.Custom
   public class GetPoint : GetBaseClass
   {
     Point3d m_base = Point3d.Unset;
+    /// <summary>The cursor shown while the point is picked.</summary>
+    public UI.CursorStyle Cursor { get; private set; }
+    public void SetCursor(UI.CursorStyle cursor) { Cursor = cursor; }
     readonly List<Point3d> m_snaps = new List<Point3d>();
     Plane? m_constraint_plane;
     Line? m_constraint_line;
@@ -37,6 +40,13 @@ namespace Rhino.Input.Custom
     public System.Drawing.Color DynamicDrawColor { get; set; } = System.Drawing.Color.Black;
     public bool Constrain(Line line) { m_constraint_line = line; return true; }
     public bool Constrain(Plane plane, bool allowElevator) { m_constraint_plane = plane; return true; }
+    /// <summary>Holds picks to the active construction plane (through the base point when asked and set).</summary>
+    public bool ConstrainToConstructionPlane(bool throughBasePoint)
+    {
+      var plane = RhinoDoc.ActiveDoc.Views.ActiveView.ActiveViewport.ConstructionPlane();
+      if (throughBasePoint && m_base.IsValid) plane.Origin = m_base;
+      return Constrain(plane, false);
+    }
     public bool Constrain(Curve curve, bool allowPickingPointOffObject) { m_constraint_curve = curve; return true; }
     public bool Constrain(Point3d from, Point3d to) { return Constrain(new Line(from, to)); }
     public void ClearConstraints() { m_constraint_curve = null; m_constraint_line = null; m_constraint_plane = null; }

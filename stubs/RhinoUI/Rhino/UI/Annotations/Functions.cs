@@ -6,6 +6,15 @@ namespace Rhino.UI.Annotations
     /// <summary>The font new annotation text takes.</summary>
     public static Rhino.DocObjects.Font DefaultRhinoFont => new Rhino.DocObjects.Font("Arial");
 
+    /// <summary>Whether an installed font family (quartet) has the name, ignoring case.</summary>
+    public static bool QuartetNameIsInstalled(string quartetName)
+    {
+      if (string.IsNullOrEmpty(quartetName)) return false;
+      foreach (var q in Rhino.DocObjects.Font.InstalledFontsAsQuartets())
+        if (string.Equals(q.QuartetName, quartetName, System.StringComparison.OrdinalIgnoreCase)) return true;
+      return false;
+    }
+
     public static Eto.Drawing.Font FontToEto(Rhino.DocObjects.Font font) { return FontToEto(font, Eto.Drawing.FontDecoration.None); }
     public static Eto.Drawing.Font FontToEto(Rhino.DocObjects.Font font, Eto.Drawing.FontDecoration decoration)
     {

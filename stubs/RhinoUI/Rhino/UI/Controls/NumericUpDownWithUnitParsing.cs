@@ -14,6 +14,9 @@ namespace Rhino.UI.Controls
     /// <summary>A box that shows the unit after the number (useUnitSuffix).</summary>
     public NumericUpDownWithUnitParsing(bool useUnitSuffix, bool snapForSizingMode = false, bool useKeyDown = false) : this(snapForSizingMode, useKeyDown) { UseUnitSuffix = useUnitSuffix; }
     public bool UseUnitSuffix { get; }
+    /// <summary>A box that also takes lengths in layout (page) units (allowLayoutUnits).</summary>
+    public NumericUpDownWithUnitParsing(bool allowLayoutUnits, bool useUnitSuffix = false, bool snapForSizingMode = false, bool useKeyDown = false) : this(useUnitSuffix, snapForSizingMode, useKeyDown) { AllowLayoutUnits = allowLayoutUnits; }
+    public bool AllowLayoutUnits { get; }
     public bool ShowBorder { get; set; } = true;
     public bool ShowStepper { get; set; } = true;
     /// <summary>True when Enter in the box commits the value rather than going to the dialog's default button.</summary>
@@ -29,5 +32,40 @@ namespace Rhino.UI.Controls
     public void UseViewModelUnits(ViewModel viewModel) { if (viewModel != null) UnitSystem = viewModel.UnitSystem; }
     /// <summary>Raises the change events held back by the update mode: the stand-in's box holds none (its value is set at once).</summary>
     public void FlushPendingChangeEvents() { }
+    /// <summary>Raised when the box's text is edited to a new value.</summary>
+    public event EventHandler AlternateTextChanged;
+    string m_alternate_text;
+    /// <summary>The text shown in place of the number (while IsAlternateTextVisible).</summary>
+    public string AlternateText
+    {
+      get { return m_alternate_text; }
+      set { if (m_alternate_text == value) return; m_alternate_text = value; AlternateTextChanged?.Invoke(this, EventArgs.Empty); }
+    }
+    public bool IsAlternateTextVisible { get; set; }
+    /// <summary>True to show the number again once the value changes.</summary>
+    public bool HideAlternateTextWhenValueChanges { get; set; }
+    /// <summary>The ways the stepper may step from the current value.</summary>
+    public StepperValidDirections ValidDirection { get; set; } = StepperValidDirections.Both;
+    /// <summary>Sets the ways the stepper may step from the value's place in its range.</summary>
+    protected virtual void UpdateValidDirection()
+    {
+      var d = StepperValidDirections.None;
+      if (Value < MaxValue) d |= StepperValidDirections.Up;
+      if (Value > MinValue) d |= StepperValidDirections.Down;
+      ValidDirection = d;
+    }
+    /// <summary>The value one step (of the increment) up or down from current, kept in the range.</summary>
+    protected virtual double UpdateValueForStepWheelOrDrag(double current, bool up, int dragDistance = -1)
+    {
+      double next = current + (up ? Increment : -Increment);
+      return Math.Max(MinValue, Math.Min(MaxValue, next));
+    }
+    /// <summary>Steps the value once, as the stepper's arrow or the mouse wheel does, when the direction is valid.</summary>
+    public void PerformStep(bool up)
+    {
+      if ((ValidDirection & (up ? StepperValidDirections.Up : StepperValidDirections.Down)) == 0) return;
+      Value = UpdateValueForStepWheelOrDrag(Value, up);
+    }
+    protected override void OnValueChanged(EventArgs e) { if (HideAlternateTextWhenValueChanges) IsAlternateTextVisible = false; base.OnValueChanged(e); UpdateValidDirection(); }
   }
 }

@@ -20,6 +20,7 @@ namespace Rhino.UI.Controls
     Increments = 512,
     Decimals = 1024,
     OnEndEditingAndScroll = 2048,
-    ValueChanged = 4096
+    ValueChanged = 4096,
+    Always = 8192
   }
 }

@@ -60,6 +60,12 @@ namespace Rhino.UI.Controls
     public bool DisplayRange { get; set; } = true;
     public bool BallMarker { get; set; }
     public bool DrawBarColor { get; set; } = true;
+    /// <summary>True to show more decimals as the range narrows.</summary>
+    public bool DynamicDecimals { get; set; }
+    /// <summary>Draws arrows at the bar's ends.</summary>
+    public bool DrawArrows { get; set; }
+    /// <summary>Sets the range anew (as SetMinMax).</summary>
+    public void ResetMinMax(double min, double max) { SetMinMax(min, max); }
     /// <summary>Raised, and named in PropertyChanged, when a drag of the slider ends.</summary>
     public event EventHandler OnEndChanged;
     protected override void OnMouseUp(MouseEventArgs e) { base.OnMouseUp(e); OnEndChanged?.Invoke(this, EventArgs.Empty); Raise(nameof(OnEndChanged)); }

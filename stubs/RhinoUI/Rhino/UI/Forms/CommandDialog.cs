@@ -33,8 +33,13 @@ namespace Rhino.UI.Forms
     public Control ButtonOptions { get; set; }
     /// <summary>Whether the dialog keeps its place between showings (the stand-in shows no window).</summary>
     public bool SavePosition { get; set; }
+    /// <summary>The type whose name keys the dialog's saved position.</summary>
+    public System.Type PositionType { get; private set; }
+    public void SetPositionType(System.Type type) { PositionType = type; }
     public bool ShowHelpButton { get; set; }
     public bool FocusDefaultButtonOnLoad { get; set; } = true;
+    /// <summary>Whether bindings write to the view model when Apply is pressed (the stand-in binds directly).</summary>
+    public bool UpdateSourceOnApply { get; set; }
     public event EventHandler HelpButtonClick;
     public Button OkButton => m_ok;
     public Button CancelButton => m_cancel;

@@ -6,6 +6,7 @@ namespace Rhino.UI.Internal.TabPanels
 {
   public static class ExtensionMethods
   {
+    public static Eto.Drawing.Point ToEtoPoint(Eto.Drawing.PointF point) { return Eto.Drawing.Point.Round(point); }
     /// <summary>Moves a window that starts off the top or left of the screen back onto it.</summary>
     public static void ForceOnScreen(this Window window)
     {
