@@ -1516,6 +1516,11 @@ namespace Rhino.Runtime.Code
     /// </summary>
     public static ParamConverterRegistry ParamConverters { get; } = new ParamConverterRegistry();
 
+    /// <summary>
+    /// Gets profiler queries and their measures.
+    /// </summary>
+    public static Execution.Profiling.QueryRegistry ProfilerQueries { get; } = new Execution.Profiling.QueryRegistry();
+
     #endregion
 
     #region Stage

@@ -162,6 +162,22 @@ namespace Tests
         var page = DocumentPage(s.Doc, "Section Styles");
         var vm = ViewModelOf(page.PageControl);
         Assert.Contains("Cut A", Names(vm, "SectionStylesCollection"));
+
+        // The host reads no model files: a picked file holds no section styles, which the page
+        // tells and imports nothing.
+        var file = Path.Combine(Path.GetTempPath(), "styles-" + Guid.NewGuid().ToString("N") + ".3dm");
+        File.WriteAllBytes(file, new byte[16]);
+        string message = null;
+        EventHandler<ShowingEventArgs> drive = (sender, e) =>
+        {
+          if (e.Widget is Eto.Forms.OpenFileDialog) { e.Handler.Set("FileName", file); e.Result = Eto.Forms.DialogResult.Ok; }
+          else if (e.Widget == null) message = e.Text;
+        };
+        HeadlessPlatform.Showing += drive;
+        try { vm.GetType().GetMethod("ImportButtonCommand").Invoke(vm, null); }
+        finally { HeadlessPlatform.Showing -= drive; File.Delete(file); }
+        Assert.Equal("The selected file does not contain any document section styles.", message);
+        Assert.Equal(new[] { "Cut A" }, Names(vm, "SectionStylesCollection"));
       }
     }
 

@@ -22,6 +22,8 @@ namespace Tests
     const string ImportHatchPattern = "{E8220404-E41F-4845-B733-DB281B49E73B}";
     const string ExportHatchPattern = "{C20ABB6A-C8DA-48AE-9ED8-285BC09E00FF}";
     const string ObjectSectionStyle = "{9c4d1a75-66d1-412b-b230-e5cfd84d1f6e}";
+    const string ModelHatchLine = "{3ed4d673-02f6-48f7-aa81-69587f83e201}";
+    const string Hatch = "{3BBD57F0-D6D7-4863-AB2B-D094015B286C}";
 
     /// <summary>Places the component with all its inputs and outputs shown (as added from its menu).</summary>
     static IGH_Component PlaceAll(string id)
@@ -157,6 +159,38 @@ namespace Tests
         Assert.Contains("file is missing", Messages(Solve(ImportHatchPattern, System.IO.Path.Combine(folder, "none.pat")), GH_RuntimeMessageLevel.Error));
       }
       finally { System.IO.Directory.Delete(folder, true); }
+    }
+
+    [Fact]
+    public void DraftingMakesAHatchLineFromADirectionInThePlane()
+    {
+      var c = Place(ModelHatchLine);
+      Set(c, Input(c, "Start"), new Point3d(1, 2, 7));
+      Set(c, Input(c, "Direction"), new Vector3d(0, -3, 4));
+      Set(c, Input(c, "Offset"), 0.5);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning));
+      Assert.Equal(new Point3d(1, 2, 0), (Point3d)Output(c, "Start"));
+      // The angle runs from +X around +Z: straight down in the plane is three quarters of a turn.
+      var direction = (Vector3d)Output(c, "Direction");
+      Assert.Equal(0.0, direction.X, 9);
+      Assert.Equal(-1.0, direction.Y, 9);
+      // A zero offset would stack every repetition of the line.
+      Set(c, Input(c, "Offset"), 0.0);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Contains("Offset value must not equal zero", Messages(c, GH_RuntimeMessageLevel.Error));
+    }
+
+    [Fact]
+    public void DraftingHatchesAPlanarBoundary()
+    {
+      var boundary = new PlaneSurface(Plane.WorldXY, new Interval(0, 4), new Interval(0, 2));
+      var c = Place(Hatch);
+      Set(c, Input(c, "Boundary"), new GH_Surface(boundary));
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning));
+      var hatch = (Rhino.Geometry.Hatch)Values(c, 0).Single();
+      Assert.Equal(8.0, AreaMassProperties.Compute(hatch.Get3dCurves(true)[0]).Area, 9);
     }
 
     [Fact]

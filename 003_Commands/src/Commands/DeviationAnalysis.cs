@@ -74,7 +74,7 @@ namespace Commands.Commands
     /// Falls back to the tolerance and ten times the tolerance when the given
     /// thresholds do not hold together.
     /// </summary>
-    public DeviationAnalysis(double tolerance, double good, double bad)
+    public DeviationAnalysis(double tolerance, double good = double.NaN, double bad = double.NaN)
     {
       m_tolerance = tolerance;
 

@@ -129,7 +129,7 @@ namespace Commands.Commands
         // The first showing goes through Show with the document; after that only Visible is
         // switched, so the form is never shown twice.
         m_bShown = true;
-        Show(RhinoDoc.FromRuntimeSerialNumber(m_docSerialNumber));
+        this.Show(RhinoDoc.FromRuntimeSerialNumber(m_docSerialNumber));
       }
     }
 

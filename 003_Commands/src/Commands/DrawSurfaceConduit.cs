@@ -63,7 +63,7 @@ namespace Commands.Commands
       // A new source throws away the old samples; they are measured again only when the display is
       // shown.
       m_bDeviationMeasured = false;
-      m_deviationDisplay.SetMeasures(null, false);
+      m_deviationDisplay.SetMeasures(null, false, null);
       ShowDeviation(m_bShowDeviation);
     }
     public void ShowDeviation(bool show)

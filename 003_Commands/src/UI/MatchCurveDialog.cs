@@ -33,7 +33,7 @@ namespace Commands.UI
             // KeyNotFoundException.
             var typeLabels = new Dictionary<NurbsCurve.NurbsCurveEndConditionType, string>()
             {
-                { NurbsCurve.NurbsCurveEndConditionType.Nothing, Localization.LocalizeString("Nothing", 479) },
+                { NurbsCurve.NurbsCurveEndConditionType.None, Localization.LocalizeString("Nothing", 479) },
                 { NurbsCurve.NurbsCurveEndConditionType.Position, Localization.LocalizeString("Position", 480) },
                 { NurbsCurve.NurbsCurveEndConditionType.Tangency, Localization.LocalizeString("Tangency", 481) },
                 { NurbsCurve.NurbsCurveEndConditionType.Curvature, Localization.LocalizeString("Curvature", 482) },
@@ -54,7 +54,7 @@ namespace Commands.UI
             // The value with integer zero is left out of the continuity list, so only the
             // remaining conditions can be chosen.
             continuity.AddValue += (sender, e) => { e.ShouldAdd = ((int)e.Value) != 0; };
-            continuity.SelectedValueBinding.BindDataContext((MatchCurveViewModel m) => m.Continuous);
+            continuity.SelectedValueBinding.BindDataContext((MatchCurveViewModel m) => m.Continuity);
             // Runs after the binding updates the view model, so ContinuityChanged reads the new
             // value.
             continuity.SelectedValueChanged += (sender, e) => { ContinuityChanged(); };
@@ -202,10 +202,10 @@ namespace Commands.UI
             var OK = DataContext as MatchCurveViewModel;
             if (null != OK)
             {
-                int value = (int)OK.Continuous;
+                int value = (int)OK.Continuity;
                 // Merge is enabled only for curvature continuity. Its checked value is left as it
                 // is when it becomes disabled.
-                m_merge_check.Enabled = NurbsCurve.NurbsCurveEndConditionType.Curvature == OK.Continuous;
+                m_merge_check.Enabled = NurbsCurve.NurbsCurveEndConditionType.Curvature == OK.Continuity;
             }
         }
     }

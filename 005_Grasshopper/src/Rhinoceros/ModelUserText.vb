@@ -279,7 +279,7 @@ Namespace Grasshopper.Rhinoceros
       Return CollectionForRead?.Item(key) IsNot Nothing
     End Function
 
-    Public Function TryGetValue(key As String, ByRef value As String) As Boolean Implements IReadOnlyDictionary(Of String, String).TryGetValue
+    Public Function TryGetValue(key As String, <System.Runtime.InteropServices.Out> ByRef value As String) As Boolean Implements IReadOnlyDictionary(Of String, String).TryGetValue
       value = UserTextExtensions.ToExternalValue(CollectionForRead?.Item(key))
       ' Success depends on the converted value, not on whether the key exists.
       Return value IsNot Nothing

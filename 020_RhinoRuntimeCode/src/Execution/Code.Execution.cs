@@ -74,7 +74,7 @@ namespace Rhino.Runtime.Code.Execution
   /// <summary>
   /// The kinds of point at which the tracer is called, much like a line-tracing hook.
   /// </summary>
-  public enum ExecEvent { Call, Line, Return, Exception };
+  public enum ExecEvent { Empty, Call, Line, Return, Exception };
 
   public enum ExecExpressionTokenKind { Element, Member, Callable };
 

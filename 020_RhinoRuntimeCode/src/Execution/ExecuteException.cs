@@ -123,6 +123,13 @@ namespace Rhino.Runtime.Code.Execution
         {}
     }
 
+    public class MissingRunException : ExecuteException
+    {
+        public MissingRunException(int run)
+            : base($"Run {run} does not exist")
+        {}
+    }
+
     /// <summary>
     /// Signals a converter used in the wrong direction or without required input.
     /// ParamConvertException, by contrast, reports a value that failed to convert.

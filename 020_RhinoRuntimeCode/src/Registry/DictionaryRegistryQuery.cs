@@ -22,7 +22,7 @@ namespace Rhino.Runtime.Code.Registry
         /// <summary>
         /// Readonly access to internal registry
         /// </summary>
-        protected readonly IDictionary<TItemId, TItem> m_registry;
+        protected IDictionary<TItemId, TItem> m_registry;
 
         /// <summary>
         /// Event called when an item is registered

@@ -22,7 +22,14 @@ namespace Rhino
       return s;
     }
     /// <summary>The application's own settings.</summary>
-    public static PersistentSettings RhinoAppSettings { get; } = new PersistentSettings();
+    public static PersistentSettings RhinoAppSettings { get; } = NewAppSettings();
+    /// <summary>The application's settings hold the package manager's section of its options.</summary>
+    static PersistentSettings NewAppSettings()
+    {
+      var settings = new PersistentSettings();
+      settings.AddChild("Options").AddChild("PackageManager");
+      return settings;
+    }
 
     public PersistentSettings AddChild(string key)
     {

@@ -119,6 +119,10 @@ namespace Rhino
       if (InCommand() > 0) QueueItems(new[] { characters ?? string.Empty });
       else RunScript(characters, false);
     }
+    /// <summary>Posts an Escape to the document's running command: its prompt ends as cancelled.</summary>
+    public static void PostCancelEvent(uint runtimeDocSerialNumber) { if (InCommand() > 0) QueueItems(new[] { "Esc" }); }
+    /// <summary>Posts an Enter to the document's running command: its prompt ends as pressing Enter does.</summary>
+    public static void PostEnterEvent(uint runtimeDocSerialNumber, bool bRepeatedEnter) { if (InCommand() > 0) QueueItems(new[] { string.Empty }); }
 
     public static void SetCommandPrompt(string prompt) { CommandPrompt = prompt ?? string.Empty; if (!string.IsNullOrEmpty(prompt)) WriteLine(prompt); }
     /// <summary>The prompt last set on the command line.</summary>

@@ -38,7 +38,7 @@ namespace Commands.Commands.Developer
       var dialog = new CommandDialog()
       {
         Resizable = true,
-        Content = new RhinoTableLayout(PaddingType.None, SpacingType.None)
+        Content = new RhinoTableLayout(RhinoLayout.PaddingType.None, RhinoLayout.SpacingType.None)
         {
           Spacing = new Size(0, 0),
           Rows =

@@ -73,7 +73,7 @@ namespace Commands.Commands.TestCommands
             foreach (var hatch in hatches)
             { 
                 var gradient = hatch.GetGradientFill();
-                if (gradient.GradientType == GradientType.None)
+                if (gradient == null || gradient.GradientType == GradientType.None)
                     continue;
                 
                 previewConduit.Linear = gradient.GradientType == GradientType.Linear;

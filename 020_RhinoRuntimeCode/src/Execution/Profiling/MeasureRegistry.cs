@@ -86,7 +86,7 @@ namespace Rhino.Runtime.Code.Execution.Profiling
     }
 
     /// <inheritdoc />
-    public override MeasureRegistry Where(Func<IMeasure, bool> filter)
+    public override MeasureRegistry WherePasses(Func<IMeasure, bool> filter)
     {
       if (filter == null)
       {

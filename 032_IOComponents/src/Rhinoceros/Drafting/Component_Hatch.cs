@@ -537,12 +537,12 @@ namespace IOComponents.Rhinoceros.Drafting
                 // radial goes (5,2) to (10,2).
                 if (gFill.StartPoint.IsValid == gFill.EndPoint.IsValid)
                 {
-                  if (gFill.GradientType == GradientType.Linear || gFill.GradientType == GradientType.LinearDisplay)
+                  if (gFill.GradientType == GradientType.Linear || gFill.GradientType == GradientType.LinearDisabled)
                   {
                     if (!gFill.StartPoint.IsValid) gFill.StartPoint = info.hatch.Value.Plane.PointAt(rotateH.X, rotateH.Y);
                     if (!gFill.EndPoint.IsValid) gFill.EndPoint = info.hatch.Value.Plane.PointAt(slide.X, slide.Y);
                   }
-                  else if (gFill.GradientType == GradientType.Radial || gFill.GradientType == GradientType.RadialDisplay)
+                  else if (gFill.GradientType == GradientType.Radial || gFill.GradientType == GradientType.RadialDisabled)
                   {
                     if (!gFill.StartPoint.IsValid) gFill.StartPoint = info.hatch.Value.Plane.PointAt(rotateV.X, rotateV.Y);
                     if (!gFill.EndPoint.IsValid) gFill.EndPoint = info.hatch.Value.Plane.PointAt(slide.X, slide.Y);

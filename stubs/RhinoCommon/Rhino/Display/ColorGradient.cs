@@ -17,6 +17,10 @@ namespace Rhino.Display
     public double Repeat { get; set; }
     public bool IsValid => m_stops.Count >= 2 && !StartPoint.Equals(EndPoint);
     public ColorStop[] GetColorStops() { return m_stops.ToArray(); }
+    public ColorGradient Duplicate()
+    {
+      return new ColorGradient { GradientType = GradientType, StartPoint = StartPoint, EndPoint = EndPoint, Repeat = Repeat, m_stops = new List<ColorStop>(m_stops) };
+    }
     public void SetColorStops(IEnumerable<ColorStop> stops) { m_stops = stops?.OrderBy(s => s.Position).ToList() ?? new List<ColorStop>(); }
     /// <summary>The colour at the normalized position, interpolated between the stops.</summary>
     public Color ColorAt(double t)

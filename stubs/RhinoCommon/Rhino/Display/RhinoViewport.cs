@@ -109,6 +109,13 @@ namespace Rhino.Display
       return true;
     }
     public bool ZoomBoundingBox(BoundingBox box) { return box.IsValid; }
+    /// <summary>Points the camera at the target: with updateCameraLocation the camera moves along with its direction kept (a pan), else it turns from where it stands.</summary>
+    public void SetCameraTarget(Point3d targetLocation, bool updateCameraLocation)
+    {
+      if (updateCameraLocation) CameraLocation = targetLocation - CameraDirection;
+      else CameraDirection = targetLocation - CameraLocation;
+      ChangeCounter++;
+    }
     public Plane GetFrustumNearPlane() { return new Plane(CameraLocation, CameraDirection); }
     public bool GetFrustumNearPlane(out Plane plane) { plane = Snapshot().FrustumNearPlane; return plane.IsValid; }
     public bool GetFrustumFarPlane(out Plane plane) { plane = Snapshot().FrustumFarPlane; return plane.IsValid; }

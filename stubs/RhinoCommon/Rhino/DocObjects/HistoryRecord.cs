@@ -18,6 +18,7 @@ namespace Rhino.DocObjects
     public bool SetGuid(int id, Guid value) { m_values[id] = value; return true; }
     public bool SetGuids(int id, IEnumerable<Guid> values) { m_values[id] = new List<Guid>(values ?? new Guid[0]).ToArray(); return true; }
     public bool SetObjRef(int id, ObjRef value) { m_values[id] = value; return true; }
+    public bool SetPoint3d(int id, Geometry.Point3d value) { m_values[id] = value; return true; }
     /// <summary>Keeps a point picked on an object, with the object it was picked on.</summary>
     public bool SetPoint3dOnObject(int id, ObjRef objref, Geometry.Point3d value)
     {

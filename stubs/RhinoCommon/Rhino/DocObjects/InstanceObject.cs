@@ -22,6 +22,16 @@ namespace Rhino.DocObjects
       Collect(InstanceDefinition, InstanceXform, explodeNestedInstances, objs, attrs, xforms, 0);
       subObjects = objs.ToArray(); subObjectAttributes = attrs.ToArray(); subObjectTransforms = xforms.ToArray();
     }
+    /// <summary>As above; skipHiddenPieces leaves out the pieces whose attributes are hidden.</summary>
+    public void Explode(bool explodeNestedInstances, Guid viewportId, bool skipHiddenPieces, out RhinoObject[] subObjects, out ObjectAttributes[] subObjectAttributes, out Transform[] subObjectTransforms)
+    {
+      Explode(explodeNestedInstances, out subObjects, out subObjectAttributes, out subObjectTransforms);
+      if (!skipHiddenPieces) return;
+      var keep = new List<int>();
+      for (int i = 0; i < subObjects.Length; i++) if (subObjectAttributes[i] == null || subObjectAttributes[i].Visible) keep.Add(i);
+      var o = subObjects; var a = subObjectAttributes; var x = subObjectTransforms;
+      subObjects = keep.ConvertAll(i => o[i]).ToArray(); subObjectAttributes = keep.ConvertAll(i => a[i]).ToArray(); subObjectTransforms = keep.ConvertAll(i => x[i]).ToArray();
+    }
     void Collect(InstanceDefinition idef, Transform xform, bool nested, List<RhinoObject> objs, List<ObjectAttributes> attrs, List<Transform> xforms, int depth)
     {
       if (idef == null || depth > 32) return;

@@ -38,6 +38,7 @@ namespace Rhino.DocObjects
     internal System.Collections.Generic.HashSet<Guid> m_active_in_viewports;
     /// <summary>Makes the object shown only in the listed viewports.</summary>
     public void AddActiveInViewportOverride(Guid viewportId) { (m_active_in_viewports ?? (m_active_in_viewports = new HashSet<Guid>())).Add(viewportId); }
+    public void AddActiveInViewportOverride(Guid viewportId, bool redraw) { AddActiveInViewportOverride(viewportId); }
     public bool HasActiveInViewportOverride(Guid viewportId) { return m_active_in_viewports != null && m_active_in_viewports.Contains(viewportId); }
     /// <summary>Removes the viewport's "active in viewport" override; true when there was one.</summary>
     public bool RemoveActiveInViewportOverride(Guid viewportId, bool redraw)
@@ -68,8 +69,8 @@ namespace Rhino.DocObjects
     public bool HatchBoundaryVisible { get; set; }
     public Color HatchBoundaryColor { get; set; } = Color.Black;
     public Color HatchBoundaryPlotColor { get; set; } = Color.Black;
-    public ObjectColorSource HatchBoundaryColorSource { get; set; }
-    public ObjectPlotColorSource HatchBoundaryPlotColorSource { get; set; }
+    public Input.Custom.ItemColorSource HatchBoundaryColorSource { get; set; }
+    public Input.Custom.ItemColorSource HatchBoundaryPlotColorSource { get; set; }
     public double HatchBoundaryPlotWeightMillimeters { get; set; }
     public ObjectPlotWeightSource HatchBoundaryPlotWeightSource { get; set; }
 

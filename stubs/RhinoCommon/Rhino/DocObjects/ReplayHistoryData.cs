@@ -35,6 +35,9 @@ namespace Rhino.DocObjects
       return true;
     }
     public ObjRef GetRhinoObjRef(int id) { TryGet(id, out ObjRef value); return value; }
+    public bool TryGetPoint3d(int id, out Geometry.Point3d value) { return TryGet(id, out value); }
+    /// <summary>A new result with no object yet: its first Update adds the object to the document.</summary>
+    public ReplayHistoryResult AppendHistoryResult() { return new ReplayHistoryResult(Document, null); }
     public void Dispose() { }
   }
 }

@@ -16,7 +16,9 @@ namespace Rhino.DocObjects
     /// <summary>Puts the geometry in place of the object's, with the attributes when given.</summary>
     bool UpdateTo(Geometry.GeometryBase geometry, ObjectAttributes attributes)
     {
-      if (geometry == null || ExistingObject == null) return false;
+      if (geometry == null) return false;
+      // an appended result has no object yet: the update adds it
+      if (ExistingObject == null) return m_doc != null && m_doc.Objects.Add(geometry, attributes) != Guid.Empty;
       if (!m_doc.Objects.Replace(ExistingObject.Id, geometry)) return false;
       if (attributes != null) m_doc.Objects.ModifyAttributes(ExistingObject.Id, attributes, true);
       return true;

@@ -27,6 +27,10 @@ namespace Rhino.DocObjects
       else if (geometry is TextDot) obj = new TextDotObject();
       else if (geometry is TextEntity) obj = new TextObject();
       else if (geometry is Leader) obj = new LeaderObject();
+      else if (geometry is LinearDimension) obj = new LinearDimensionObject();
+      else if (geometry is AngularDimension) obj = new AngularDimensionObject();
+      else if (geometry is RadialDimension) obj = new RadialDimensionObject();
+      else if (geometry is OrdinateDimension) obj = new OrdinateDimensionObject();
       else if (geometry is Hatch) obj = new HatchObject();
       else if (geometry is Mesh) obj = new MeshObject();
       else if (geometry is InstanceReferenceGeometry) obj = new InstanceObject();

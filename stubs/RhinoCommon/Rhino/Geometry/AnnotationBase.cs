@@ -87,6 +87,37 @@ namespace Rhino.Geometry
       }
       return runs.ToArray();
     }
+    /// <summary>The plain text, with the map of its text runs (as GetTextRuns gives them) as triples: run index, start in the plain text, run length.</summary>
+    public string GetPlainTextWithRunMap(ref int[] map)
+    {
+      var list = new List<int>();
+      var lines = m_text.Split('\n');
+      int run = 0, pos = 0;
+      for (int i = 0; i < lines.Length; i++)
+      {
+        if (i > 0) run++;
+        int len = (i < lines.Length - 1 && lines[i].EndsWith("\r", StringComparison.Ordinal)) ? lines[i].Length - 1 : lines[i].Length;
+        if (len > 0) { list.Add(run); list.Add(pos); list.Add(len); run++; }
+        pos += lines[i].Length + 1;
+      }
+      map = list.ToArray();
+      return PlainTextWithFields;
+    }
+    /// <summary>Replaces the text from a position in one run through a position in another (both included) with the string.</summary>
+    public bool RunReplace(string replaceString, int startRunIndex, int startRunPosition, int endRunIndex, int endRunPosition)
+    {
+      int[] map = null;
+      GetPlainTextWithRunMap(ref map);
+      int start = -1, end = -1;
+      for (int i = 0; i + 2 < map.Length; i += 3)
+      {
+        if (map[i] == startRunIndex && startRunPosition >= 0 && startRunPosition < map[i + 2]) start = map[i + 1] + startRunPosition;
+        if (map[i] == endRunIndex && endRunPosition >= 0 && endRunPosition < map[i + 2]) end = map[i + 1] + endRunPosition;
+      }
+      if (start < 0 || end < start) return false;
+      m_text = m_text.Substring(0, start) + (replaceString ?? string.Empty) + m_text.Substring(end + 1);
+      return true;
+    }
     /// <summary>Sets the text from runs: string and field runs give their text, new lines and paragraphs a line break.</summary>
     public void SetTextRuns(System.Collections.Generic.IEnumerable<DocObjects.TextRun> runs)
     {

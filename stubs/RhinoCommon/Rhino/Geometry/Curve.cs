@@ -557,6 +557,8 @@ namespace Rhino.Geometry
     }
     /// <summary>Simplification is not modelled: null, the answer for a curve that cannot be simplified.</summary>
     public Curve Simplify(CurveSimplifyOptions options, double distanceTolerance, double angleToleranceRadians) { return null; }
+    /// <summary>1 when the curve's NURBS form is exact (NURBS, lines, arcs, polylines), 2 when it is approximated by samples, 0 when invalid.</summary>
+    public int HasNurbsForm() { return !IsValid ? 0 : this is NurbsCurve || this is LineCurve || this is ArcCurve || this is PolylineCurve ? 1 : 2; }
     public virtual NurbsCurve ToNurbsCurve() { return NurbsCurve.CreateFromPoints(Sample(64), 1); }
     public virtual Curve Trim(double t0, double t1) { return null; }
     public Curve Trim(Interval domain) { return Trim(domain.T0, domain.T1); }

@@ -6,7 +6,7 @@ using System.Linq;
 namespace Rhino.Geometry
 {
   [Serializable]
-  public class NurbsCurve : Curve
+  public partial class NurbsCurve : Curve
   {
     internal int m_order;
     internal Point4d[] m_cv;      // weighted (x*w, y*w, z*w, w)

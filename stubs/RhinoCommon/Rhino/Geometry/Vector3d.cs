@@ -115,6 +115,11 @@ namespace Rhino.Geometry
       double d = Math.Max(-1.0, Math.Min(1.0, a * b));
       return Math.Acos(d);
     }
+    /// <summary>The angle from a to b measured around the normal, in [0, 2π).</summary>
+    public static double VectorAngle(Vector3d a, Vector3d b, Vector3d vNormal)
+    {
+      return VectorAngle(a, b, new Plane(Point3d.Origin, vNormal));
+    }
     public static double VectorAngle(Vector3d a, Vector3d b, Plane plane)
     {
       var pa = new Vector3d(a * plane.XAxis, a * plane.YAxis, 0);

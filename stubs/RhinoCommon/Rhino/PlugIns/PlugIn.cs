@@ -110,6 +110,13 @@ namespace Rhino.PlugIns
     }
     /// <summary>Plug-ins are loaded by the host at start; true when the one with the id is loaded.</summary>
     public static bool LoadPlugIn(Guid pluginId) { return Find(pluginId) != null; }
+    /// <summary>True, with its id, when the plug-in file is one the host loaded at start.</summary>
+    public static bool LoadPlugIn(string path, out Guid plugInId)
+    {
+      var p = s_loaded.Find(x => !string.IsNullOrEmpty(path) && string.Equals(System.IO.Path.GetFullPath(x.GetType().Assembly.Location), System.IO.Path.GetFullPath(path), StringComparison.OrdinalIgnoreCase));
+      plugInId = p?.Id ?? Guid.Empty;
+      return p != null;
+    }
     public static PersistentSettings GetPluginSettings(Guid plugInId, bool load) { return plugInId == RhinoApp.CurrentRhinoId ? PersistentSettings.RhinoAppSettings : PersistentSettings.FromPlugInId(plugInId); }
     public static PlugIn Find(Guid pluginId)
     {

@@ -57,6 +57,22 @@ namespace Rhino.UI
       return dialog.ShowModal();
     }
     public static object ShowListBox(string title, string message, System.Collections.IList items) { return ShowListBox(title, message, items, null); }
+    /// <summary>A list of check boxes; their states, or null when cancelled.</summary>
+    public static bool[] ShowCheckListBox(string title, string message, System.Collections.IList items, System.Collections.Generic.IList<bool> checkState)
+    {
+      var boxes = new System.Collections.Generic.List<Eto.Forms.CheckBox>();
+      for (int i = 0; i < items.Count; i++) boxes.Add(new Eto.Forms.CheckBox { Text = items[i]?.ToString(), Checked = checkState != null && i < checkState.Count && checkState[i] });
+      var dialog = new Eto.Forms.Dialog<bool[]> { Title = title };
+      var ok = new Eto.Forms.Button { Text = "OK" };
+      var cancel = new Eto.Forms.Button { Text = "Cancel" };
+      ok.Click += (s, e) => dialog.Close(boxes.ConvertAll(b => b.Checked == true).ToArray());
+      cancel.Click += (s, e) => dialog.Close(null);
+      dialog.DefaultButton = ok; dialog.AbortButton = cancel;
+      var list = new Eto.Forms.StackLayout();
+      foreach (var b in boxes) list.Items.Add(b);
+      dialog.Content = new Eto.Forms.TableLayout { Spacing = new Eto.Drawing.Size(4, 4), Rows = { new Eto.Forms.Label { Text = message }, new Eto.Forms.TableRow(new Eto.Forms.Scrollable { Content = list }) { ScaleHeight = true }, new Eto.Forms.TableLayout(new Eto.Forms.TableRow(null, ok, cancel)) } };
+      return dialog.ShowModal();
+    }
     /// <summary>The colour picker (an Eto colour dialog); true when a colour was chosen.</summary>
     public static bool ShowColorDialog(ref System.Drawing.Color color) { return ShowColorDialog(ref color, false, null); }
     public static bool ShowColorDialog(ref System.Drawing.Color color, bool includeButtonColors, string dialogTitle)

@@ -94,6 +94,8 @@ namespace Rhino.UI
       window.Location = r.Location; window.Size = r.Size;
       return true;
     }
+    /// <summary>Puts the window back where a window of the type was last saved (its strings have no translation here).</summary>
+    public static void LocalizeAndRestore(this Eto.Forms.Window window, System.Type type) { window.RestorePosition(type); }
     /// <summary>Shows the form as a window owned by the host's main window for the document.</summary>
     public static void Show(this Eto.Forms.Form form, RhinoDoc doc) { form.Show(); }
     /// <summary>Runs a viewport pick for a dialog's pick button: with no window to hide, the pick runs straight away.</summary>

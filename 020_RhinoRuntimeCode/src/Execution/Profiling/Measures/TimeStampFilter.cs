@@ -1,3 +1,5 @@
+using Rhino.Runtime.Code.Execution.Profiling.Queries;
+
 namespace Rhino.Runtime.Code.Execution.Profiling.Measures
 {
     public sealed class TimeStampFilter : LinearFilterRange<TimeStamp, TimeStampRange>

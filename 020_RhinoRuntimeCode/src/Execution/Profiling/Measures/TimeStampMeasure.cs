@@ -2,6 +2,8 @@ using Rhino.Runtime.Code.Execution.Profiling.Measures;
 using System.Collections.Concurrent;
 using System.Diagnostics;
 
+using Rhino.Runtime.Code.Execution.Profiling.Queries;
+
 namespace Rhino.Runtime.Code.Execution.Profiling.Measures
 {
     /// <summary>

@@ -1,6 +1,8 @@
 using System.Collections;
 using System.Collections.Generic;
 
+using Rhino.Runtime.Code.Execution.Profiling.Queries;
+
 namespace Rhino.Runtime.Code.Execution.Profiling.Measures
 {
     /// <summary>

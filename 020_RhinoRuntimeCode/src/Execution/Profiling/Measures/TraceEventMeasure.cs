@@ -2,6 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 
+using Rhino.Runtime.Code.Execution.Profiling.Queries;
+
 namespace Rhino.Runtime.Code.Execution.Profiling.Measures
 {
     /// <summary>

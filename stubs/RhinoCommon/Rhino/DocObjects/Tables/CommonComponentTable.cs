@@ -86,7 +86,12 @@ namespace Rhino.DocObjects.Tables
       return true;
     }
 
-    public IEnumerator<T> GetEnumerator() { return m_items.Where(c => !c.IsDeleted).GetEnumerator(); }
+    /// <summary>Walks the table by index, so components can be modified (replaced) while it is walked.</summary>
+    public IEnumerator<T> GetEnumerator()
+    {
+      for (int i = 0; i < m_items.Count; i++)
+        if (!m_items[i].IsDeleted) yield return m_items[i];
+    }
     IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
   }
 }

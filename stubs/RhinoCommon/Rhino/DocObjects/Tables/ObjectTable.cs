@@ -73,6 +73,7 @@ namespace Rhino.DocObjects.Tables
     }
     public Guid AddPoint(Point3d point) { return Add(new Point(point), null); }
     public Guid AddPoint(Point3d point, ObjectAttributes attributes) { return Add(new Point(point), attributes); }
+    public Guid AddPoint(Point3d point, ObjectAttributes attributes, HistoryRecord history, bool reference) { return Add(new Point(point), attributes, history, reference); }
     public Guid AddPoint(double x, double y, double z) { return AddPoint(new Point3d(x, y, z)); }
     public IEnumerable<Guid> AddPoints(IEnumerable<Point3d> points) { return AddPoints(points, null); }
     public IEnumerable<Guid> AddPoints(IEnumerable<Point3d> points, ObjectAttributes attributes)
@@ -102,6 +103,7 @@ namespace Rhino.DocObjects.Tables
     }
     public Guid AddCurve(Curve curve) { return Add(curve, null); }
     public Guid AddCurve(Curve curve, ObjectAttributes attributes) { return Add(curve, attributes); }
+    public Guid AddCurve(Curve curve, ObjectAttributes attributes, HistoryRecord history, bool reference) { return Add(curve, attributes, history, reference); }
     public Guid AddLine(Line line) { return Add(new LineCurve(line), null); }
     public Guid AddLine(Line line, ObjectAttributes attributes) { return Add(new LineCurve(line), attributes); }
     public Guid AddLine(Point3d from, Point3d to) { return AddLine(new Line(from, to)); }
@@ -147,6 +149,7 @@ namespace Rhino.DocObjects.Tables
     public Guid AddText(Display.Text3d text3d) { return AddText(text3d, null); }
     public Guid AddHatch(Hatch hatch) { return Add(hatch, null); }
     public Guid AddHatch(Hatch hatch, ObjectAttributes attributes) { return Add(hatch, attributes); }
+    public Guid AddHatch(Hatch hatch, ObjectAttributes attributes, HistoryRecord history, bool reference) { return Add(hatch, attributes, history, reference); }
     public Guid AddExtrusion(Extrusion extrusion) { return Add(extrusion, null); }
     public Guid AddExtrusion(Extrusion extrusion, ObjectAttributes attributes) { return Add(extrusion, attributes); }
     public Guid AddCentermark(Centermark centermark, ObjectAttributes attributes) { return Add(centermark, attributes); }

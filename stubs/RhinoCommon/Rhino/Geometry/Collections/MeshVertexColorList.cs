@@ -15,6 +15,14 @@ namespace Rhino.Geometry.Collections
     public int Add(int red, int green, int blue) { return Add(Color.FromArgb(red, green, blue)); }
     public void Clear() { m_mesh.m_colors.Clear(); }
     public bool SetColor(int index, Color color) { m_mesh.m_colors[index] = color; return true; }
+    /// <summary>One colour per vertex; false when the counts differ.</summary>
+    public bool SetColors(Color[] colors)
+    {
+      if (colors == null || colors.Length != m_mesh.Vertices.Count) return false;
+      m_mesh.m_colors.Clear();
+      m_mesh.m_colors.AddRange(colors);
+      return true;
+    }
     /// <summary>Gives every vertex the one colour.</summary>
     public bool CreateMonotoneMesh(Color baseColor)
     {

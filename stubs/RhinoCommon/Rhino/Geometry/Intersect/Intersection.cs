@@ -42,6 +42,66 @@ namespace Rhino.Geometry.Intersect
       faceIds = faces.ToArray();
       return points.ToArray();
     }
+    /// <summary>
+    /// The mesh's section by the plane: each triangle (quads as two) crossing the plane gives one
+    /// segment; with joinPolylines the segments are chained end to end (within tolerance) into polylines.
+    /// </summary>
+    public static Polyline[] MeshPlane(Mesh mesh, MeshIntersectionCache cache, Plane plane, double tolerance, bool joinPolylines)
+    {
+      if (mesh == null || !plane.IsValid) return null;
+      var segs = new List<Line>();
+      var v = mesh.m_vertices;
+      var d = v.Select(p => plane.DistanceTo(p)).ToList();
+      foreach (var f in mesh.m_faces)
+      {
+        var tris = f.IsQuad ? new[] { new[] { f.A, f.B, f.C }, new[] { f.A, f.C, f.D } } : new[] { new[] { f.A, f.B, f.C } };
+        foreach (var t in tris)
+        {
+          // a vertex on the plane counts as below it, so every crossing triangle has exactly two crossing edges
+          var pts = new List<Point3d>();
+          for (int i = 0; i < 3; i++)
+          {
+            int a = t[i], b = t[(i + 1) % 3];
+            if ((d[a] > 0) != (d[b] > 0))
+              pts.Add(v[a] + (v[b] - v[a]) * (d[a] / (d[a] - d[b])));
+          }
+          if (pts.Count == 2 && pts[0].DistanceTo(pts[1]) > 0) segs.Add(new Line(pts[0], pts[1]));
+        }
+      }
+      if (!joinPolylines) return segs.Select(l => new Polyline(new[] { l.From, l.To })).ToArray();
+      var result = new List<Polyline>();
+      var used = new bool[segs.Count];
+      for (int s0 = 0; s0 < segs.Count; s0++)
+      {
+        if (used[s0]) continue;
+        used[s0] = true;
+        var pl = new List<Point3d> { segs[s0].From, segs[s0].To };
+        for (int end = 0; end < 2; end++)
+        {
+          bool grown = true;
+          while (grown)
+          {
+            grown = false;
+            var tip = pl[pl.Count - 1];
+            if (pl.Count > 2 && tip.DistanceTo(pl[0]) <= tolerance) break; // closed
+            for (int i = 0; i < segs.Count; i++)
+            {
+              if (used[i]) continue;
+              Point3d next;
+              if (segs[i].From.DistanceTo(tip) <= tolerance) next = segs[i].To;
+              else if (segs[i].To.DistanceTo(tip) <= tolerance) next = segs[i].From;
+              else continue;
+              used[i] = true; pl.Add(next); grown = true; break;
+            }
+          }
+          if (end == 0 && !(pl.Count > 2 && pl[pl.Count - 1].DistanceTo(pl[0]) <= tolerance)) pl.Reverse();
+          else break;
+        }
+        if (pl.Count > 2 && pl[pl.Count - 1].DistanceTo(pl[0]) <= tolerance) pl[pl.Count - 1] = pl[0];
+        result.Add(new Polyline(pl));
+      }
+      return result.ToArray();
+    }
     /// <summary>The ray parameter of the first hit on the mesh's triangles (quads as two); negative when the ray misses.</summary>
     public static double MeshRay(Mesh mesh, Ray3d ray)
     {

@@ -101,6 +101,8 @@ namespace Rhino.Input.Custom
       return (T)Enum.Parse(typeof(T), o.ListValues[o.CurrentListOptionIndex]);
     }
     public int AddOptionString(string englishName, ref string value) { var o = NewOption(englishName, null); o.IsStringOption = true; o.Value = value; o.StringOptionValue = value; return o.Index; }
+    public int AddOptionString(string englishName, ref OptionString stringValue, string prompt) { var o = NewOption(englishName, null); o.IsStringOption = true; o.StringValue = stringValue; o.Value = o.StringOptionValue = stringValue?.CurrentValue; return o.Index; }
+    public int AddOptionString(UI.LocalizeStringPair optionName, ref OptionString stringValue, string prompt) { var o = NewOption(optionName.English, optionName.Local); o.IsStringOption = true; o.StringValue = stringValue; o.Value = o.StringOptionValue = stringValue?.CurrentValue; return o.Index; }
     public void ClearCommandOptions() { m_options.Clear(); }
 
     // ---- results
@@ -197,7 +199,7 @@ namespace Rhino.Input.Custom
       if (o.IsStringOption)
       {
         if (value == null) return false;
-        o.StringOptionValue = value; return true;
+        o.StringOptionValue = value; if (o.StringValue != null) o.StringValue.CurrentValue = value; return true;
       }
       return true;
     }

@@ -17,10 +17,14 @@ namespace Rhino.UI.Controls
     /// <summary>A box that also takes lengths in layout (page) units (allowLayoutUnits).</summary>
     public NumericUpDownWithUnitParsing(bool allowLayoutUnits, bool useUnitSuffix = false, bool snapForSizingMode = false, bool useKeyDown = false) : this(useUnitSuffix, snapForSizingMode, useKeyDown) { AllowLayoutUnits = allowLayoutUnits; }
     public bool AllowLayoutUnits { get; }
+    /// <summary>A box that shows the number to full precision (precise).</summary>
+    public NumericUpDownWithUnitParsing(bool precise, bool allowLayoutUnits = false, bool useUnitSuffix = false, bool snapForSizingMode = false, bool useKeyDown = false) : this(allowLayoutUnits, useUnitSuffix, snapForSizingMode, useKeyDown) { if (precise) MaximumDecimalPlaces = 15; }
     public bool ShowBorder { get; set; } = true;
     public bool ShowStepper { get; set; } = true;
     /// <summary>True when Enter in the box commits the value rather than going to the dialog's default button.</summary>
     public bool WantReturn { get; set; }
+    /// <summary>True when Escape in the box clears its value.</summary>
+    public bool EscKeyDeletesValue { get; set; }
     public NumericUpDownWithUnitParsingUpdateMode ValueUpdateMode { get; set; } = NumericUpDownWithUnitParsingUpdateMode.OnValid;
     public bool IsValid => !double.IsNaN(Value);
     public UnitSystem UnitSystem { get; set; } = UnitSystem.None;

@@ -30,6 +30,13 @@ namespace Rhino.UI.Forms
       };
     }
 
+    /// <summary>Edits the custom linetype of the objects.</summary>
+    public LinetypeDialogCustom(RhinoDoc doc, RhinoObject[] objects) : this(doc, (Linetype)null)
+    {
+      ViewModel = new LinetypeDialogCustomViewModel(doc, objects);
+      DataContext = ViewModel;
+    }
+
     public LinetypeDialogCustomViewModel ViewModel { get; }
 
     /// <summary>Draws the linetype's dashes along the middle of a width x height box: dashes as lines, gaps left
