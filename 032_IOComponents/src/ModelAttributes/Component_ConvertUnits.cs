@@ -48,13 +48,13 @@ namespace IOComponents.ModelAttributes
         Name = "Source",
         NickName = "S",
         Description = "Source unit system"
-      }.SetDefaultValue(Grasshopper.Rhinoceros.GH_ModelUnitSystem.ModelUnits), ZuiComponent.ParamRelevance.Primary),
+      }.SetDefaultValue((Grasshopper.Rhinoceros.ModelUnitSystem)Grasshopper.Rhinoceros.ModelUnitSystem.Value.ModelUnits), ZuiComponent.ParamRelevance.Primary),
       new ZuiComponent.ParamDefinition(new Grasshopper.Rhinoceros.Params.Param_ModelUnitSystem
       {
         Name = "Target",
         NickName = "T",
         Description = "Target unit system"
-      }.SetDefaultValue(Grasshopper.Rhinoceros.GH_ModelUnitSystem.ModelUnits), ZuiComponent.ParamRelevance.Primary)
+      }.SetDefaultValue((Grasshopper.Rhinoceros.ModelUnitSystem)Grasshopper.Rhinoceros.ModelUnitSystem.Value.ModelUnits), ZuiComponent.ParamRelevance.Primary)
     };
 
     private static readonly ZuiComponent.ParamDefinition[] outputs = new ZuiComponent.ParamDefinition[3]
@@ -89,15 +89,15 @@ namespace IOComponents.ModelAttributes
 
       // Any failed read stops the solve with no outputs set.
       if (!TryGetData(DA, inputs[inputIndex++].Param.Name, out Grasshopper.Kernel.Types.IGH_Goo oldData)) return;
-      if (!TryGetData(DA, inputs[inputIndex++].Param.Name, out Grasshopper.Rhinoceros.GH_ModelUnitSystem sourceUnitSystem)) return;
-      if (!TryGetData(DA, inputs[inputIndex++].Param.Name, out Grasshopper.Rhinoceros.GH_ModelUnitSystem targetUnitSystem)) return;
+      if (!TryGetData(DA, inputs[inputIndex++].Param.Name, out Grasshopper.Rhinoceros.ModelUnitSystem sourceUnitSystem)) return;
+      if (!TryGetData(DA, inputs[inputIndex++].Param.Name, out Grasshopper.Rhinoceros.ModelUnitSystem targetUnitSystem)) return;
 
       // When a unit system carries an active space, it is rebuilt from the active Rhino document
       // so that MetersPerUnit reflects that document's current units.
       if (sourceUnitSystem == null || sourceUnitSystem.ActiveSpace != Rhino.DocObjects.ActiveSpace.None)
-        sourceUnitSystem = new Grasshopper.Rhinoceros.GH_ModelUnitSystem(sourceUnitSystem.ActiveSpace, Grasshopper.Instances.ActiveRhinoDoc);
+        sourceUnitSystem = new Grasshopper.Rhinoceros.ModelUnitSystem(sourceUnitSystem.ActiveSpace, Grasshopper.Instances.ActiveRhinoDoc);
       if (targetUnitSystem == null || targetUnitSystem.ActiveSpace != Rhino.DocObjects.ActiveSpace.None)
-        targetUnitSystem = new Grasshopper.Rhinoceros.GH_ModelUnitSystem(targetUnitSystem.ActiveSpace, Grasshopper.Instances.ActiveRhinoDoc);
+        targetUnitSystem = new Grasshopper.Rhinoceros.ModelUnitSystem(targetUnitSystem.ActiveSpace, Grasshopper.Instances.ActiveRhinoDoc);
 
       var notSupported = false;
       // Ratio of the unit lengths. For example, metres to millimetres gives 1 / 0.001 = 1000, so a
@@ -171,11 +171,11 @@ namespace IOComponents.ModelAttributes
 
         // Id is cleared so the scaled copy is a new model object and not the original one. The
         // geometry is scaled about the world origin.
-        case Grasshopper.Rhinoceros.Model.GH_ModelObject comp:
+        case Grasshopper.Rhinoceros.Model.ModelObject comp:
           var attr = comp.ToAttributes();
-          attr.Id = null;
+          attr.RuntimeId = null;
           attr.Geometry = attr.Geometry.DuplicateGeometry().Transform(Rhino.Geometry.Transform.Scale(Rhino.Geometry.Point3d.Origin, (double)unitScale));
-          newData = attr.ToGoo();
+          newData = new Grasshopper.Rhinoceros.Model.ModelObject(attr);
           break;
 
         default:

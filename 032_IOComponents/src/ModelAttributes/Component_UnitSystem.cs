@@ -20,7 +20,7 @@ namespace IOComponents.ModelAttributes
                     Name = "Unit System",
                     NickName = "Us",
                     Description = "A unit system"
-                }.SetDefaultValue(GH_ModelUnitSystem.Meters)
+                }.SetDefaultValue((ModelUnitSystem)ModelUnitSystem.Value.Meters)
             ),
             new ParamDefinition(
                 new Param_String
@@ -98,7 +98,7 @@ namespace IOComponents.ModelAttributes
             var iInput = 0;
             // A failed read of the unit system stops the solve with no outputs set. The input
             // defaults to meters.
-            if (!TryGetData(DA, inputs[iInput++].Param.Name, out GH_ModelUnitSystem unitSystem))
+            if (!TryGetData(DA, inputs[iInput++].Param.Name, out ModelUnitSystem unitSystem))
             {
                 return;
             }
@@ -108,28 +108,13 @@ namespace IOComponents.ModelAttributes
  
             // When no unit system arrives, attributes are built from meters so a name or factor
             // can still be applied.
-            var attr = unitSystem?.ToAttributes() ?? GH_ModelUnitSystem.Attributes.From(UnitSystem.Meters);
-            // The name is overwritten whenever a name or a factor is given, so supplying only a
-            // factor sets the name to null.
-            if (name is not null || factor is not null)
-            {
-                attr.Name = name;
-            }
-            if (factor is not null)
-            {
-                // The factor multiplies the existing one rather than replacing it, e.g. a factor
-                // of 2 on a base factor of 0.5 gives 1.0.
-                attr.Factor *= factor.Value;
-                // A NaN factor also unsets the base system, since the scaled factor no longer
-                // describes a valid unit.
-                if (double.IsNaN(factor.Value))
-                {
-                    attr.BaseSystem = UnitSystem.Unset;
-                }
-            }
-            // Converting back to goo carries the edited attributes into the value the outputs are
-            // read from.
-            unitSystem = attr.ToGoo() as GH_ModelUnitSystem;
+            var attr = unitSystem is null ? ModelUnitSystem.Value.Meters : (ModelUnitSystem.Value)unitSystem;
+            // A given name replaces the existing one; a given factor multiplies the existing one
+            // rather than replacing it, e.g. a factor of 2 on a base factor of 0.5 gives 1.0. A
+            // NaN (or zero) factor also unsets the base system, since the scaled factor no longer
+            // describes a valid unit.
+            attr = new ModelUnitSystem.Value(attr, name, factor);
+            unitSystem = new ModelUnitSystem(attr);
 
             var iOutput = 0;
             TrySetData(DA, outputs[iOutput++].Param.Name, () => unitSystem);

@@ -6,5 +6,8 @@ namespace Yak
     public string Name { get; set; }
     public string Version { get; set; }
     public string Description { get; set; }
+    public int DownloadCount { get; set; }
+    /// <summary>The installed version as its manifest describes it (set by YakClient.List).</summary>
+    public Yak.Version _latest_version;
   }
 }

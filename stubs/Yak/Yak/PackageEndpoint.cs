@@ -18,5 +18,8 @@ namespace Yak
       }
       throw new YakException($"Package '{name}' was not found in any of the package sources");
     }
+
+    /// <summary>All packages of all sources.</summary>
+    public Task<Package[]> GetAll() => m_client.Search(string.Empty);
   }
 }

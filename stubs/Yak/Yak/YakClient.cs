@@ -48,9 +48,45 @@ namespace Yak
           if (File.Exists(Path.Combine(versionFolder, "manifest.yml")) && Helpers.VersionNumber.TryParse(Path.GetFileName(versionFolder), out var number) && (newest == null || number.CompareTo(newest) > 0))
             newest = number;
         if (newest != null)
-          list.Add(new Package { Name = Path.GetFileName(packageFolder), Version = Directory.GetDirectories(packageFolder).Select(Path.GetFileName).First(v => Helpers.VersionNumber.TryParse(v, out var n) && n.CompareTo(newest) == 0) });
+        {
+          var package = new Package { Name = Path.GetFileName(packageFolder), Version = Directory.GetDirectories(packageFolder).Select(Path.GetFileName).First(v => Helpers.VersionNumber.TryParse(v, out var n) && n.CompareTo(newest) == 0) };
+          package._latest_version = ReadManifest(Path.Combine(packageFolder, package.Version));
+          package.Description = package._latest_version.Description;
+          list.Add(package);
+        }
       }
       return list.ToArray();
+    }
+
+    /// <summary>The version installed in a folder, as its manifest.yml describes it (simple "key: value" lines).</summary>
+    static Version ReadManifest(string folder)
+    {
+      var version = new Version { InstallPath = folder, CreatedAt = Directory.GetCreationTime(folder) };
+      foreach (var line in File.ReadAllLines(Path.Combine(folder, "manifest.yml")))
+      {
+        int colon = line.IndexOf(':');
+        if (colon < 0 || line.StartsWith(" ")) continue;
+        var value = line.Substring(colon + 1).Trim().Trim('"', '\'');
+        switch (line.Substring(0, colon))
+        {
+          case "name": version.Name = value; break;
+          case "version": version.Number = value; break;
+          case "description": version.Description = value; break;
+          case "url": version.HomepageUrl = value; break;
+          case "icon": version.Icon = value; break;
+          case "authors": version.Authors = value; break;
+        }
+      }
+      return version;
+    }
+
+    /// <summary>Deletes the installed package's folder; UninstallException when some files could not be deleted.</summary>
+    public void Remove(string name)
+    {
+      var folder = Path.Combine(PackageFolder ?? string.Empty, name);
+      if (string.IsNullOrEmpty(PackageFolder) || !Directory.Exists(folder)) throw new YakException($"Package '{name}' is not installed");
+      try { Directory.Delete(folder, true); }
+      catch (Exception ex) when (ex is IOException || ex is UnauthorizedAccessException) { throw new UninstallException($"Some files of '{name}' could not be removed: {ex.Message}"); }
     }
 
     /// <summary>

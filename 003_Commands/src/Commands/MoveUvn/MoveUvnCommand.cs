@@ -6,7 +6,6 @@ using Rhino.Input;
 using Rhino.Input.Custom;
 using Rhino.UI;
 using Rhino.UI.Forms;
-using Yak.Core;
 using Rhino.UI.Internal;
 using Eto.Forms;
 using Eto.Drawing;

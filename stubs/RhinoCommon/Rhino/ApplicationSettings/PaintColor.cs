@@ -22,6 +22,7 @@ namespace Rhino.ApplicationSettings
     PanelBackground = 16,
     ActiveViewportTitle = 17,
     InactiveViewportTitle = 18,
-    NotifierBackground = 19
+    NotifierBackground = 19,
+    TextBoxNormal = 20
   }
 }

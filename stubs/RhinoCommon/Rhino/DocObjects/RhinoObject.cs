@@ -227,6 +227,16 @@ namespace Rhino.DocObjects
     {
       if (!GripsOn) return null;
       if (m_custom_grips != null) { var custom = new GripObject[m_custom_grips.GripCount]; for (int i = 0; i < custom.Length; i++) custom[i] = m_custom_grips.Grip(i); return custom; }
+      if (SurfaceGrips() is NurbsSurface ns)
+      {
+        // Surface grips are kept while grips are on, so a move of one stays until it is committed.
+        if (m_surface_grips == null)
+        {
+          m_surface_grips = new GripObject[ns.Points.CountU * ns.Points.CountV];
+          for (int i = 0; i < ns.Points.CountU; i++) for (int j = 0; j < ns.Points.CountV; j++) { ns.Points.GetPoint(i, j, out Point3d p); m_surface_grips[i * ns.Points.CountV + j] = new SurfaceControlPointGrip(Id, i * ns.Points.CountV + j, i, j, p) { m_attributes = m_attributes }; }
+        }
+        return (GripObject[])m_surface_grips.Clone();
+      }
       Guid classId; Point3d[] points;
       switch (m_geometry)
       {
@@ -239,6 +249,15 @@ namespace Rhino.DocObjects
       for (int i = 0; i < points.Length; i++) grips[i] = new GripObject(Id, i, points[i]) { ClassId = classId };
       return grips;
     }
+    GripObject[] m_surface_grips;
+    /// <summary>The NURBS form of a surface or one-face polysurface, whose control points are its grips.</summary>
+    internal NurbsSurface SurfaceGrips()
+    {
+      var g = m_geometry is Brep b && b.Faces.Count == 1 ? b.Faces[0].UnderlyingSurface() : m_geometry as Surface;
+      return g?.ToNurbsSurface();
+    }
+    /// <summary>Drops the kept surface grips (after their owner changed).</summary>
+    internal void ResetSurfaceGrips() { m_surface_grips = null; }
     /// <summary>The parts of a composite object as objects of their own (the faces of a polysurface), or null when it has none.</summary>
     public RhinoObject[] GetSubObjects()
     {

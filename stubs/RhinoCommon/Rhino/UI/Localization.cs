@@ -47,6 +47,7 @@ namespace Rhino.UI
     public static LocalizeStringPair LocalizeCommandOptionName(string english, object assemblyOrObject, int contextId) => new LocalizeStringPair(english, english);
     public static LocalizeStringPair LocalizeCommandOptionValue(string english, int contextId) => new LocalizeStringPair(english, english);
     public static LocalizeStringPair LocalizeCommandOptionValue(string english, object assemblyOrObject, int contextId) => new LocalizeStringPair(english, english);
+    public static string LocalizeCommandName(string english) => english;
     public static string LocalizeCommandName(string english, int contextId) => english;
     public static string LocalizeCommandName(string english, object assemblyOrObject, int contextId) => english;
   }

@@ -67,6 +67,13 @@ namespace Rhino.UI
       }
       return panel;
     }
+    /// <summary>The panels of the id created for the document (none when the id is not registered).</summary>
+    public static object[] GetPanels(Guid panelId, RhinoDoc doc)
+    {
+      if (!s_panels.TryGetValue(panelId, out var r)) return new object[0];
+      uint sn = r.Kind == PanelType.System ? 0 : doc?.RuntimeSerialNumber ?? 0;
+      return r.Instances.TryGetValue(sn, out var panel) ? new[] { panel } : new object[0];
+    }
     public static T GetPanel<T>(uint documentSerialNumber) where T : class { return GetPanel(PanelId(typeof(T)), documentSerialNumber) as T; }
     public static T GetPanel<T>(RhinoDoc doc) where T : class { return GetPanel<T>(doc?.RuntimeSerialNumber ?? 0); }
 

@@ -17,6 +17,7 @@ namespace Yak.Helpers
     public int Patch { get; private set; }
     public string Prerelease { get; private set; } = string.Empty;
     public int Build { get; private set; }
+    public bool IsPrerelease => Prerelease.Length > 0;
 
     public static bool TryParse(string text, out VersionNumber version)
     {

@@ -240,7 +240,23 @@ namespace Rhino.DocObjects.Tables
     }
     public IEnumerable<RhinoObject> GetSelectedObjects(bool includeLights, bool includeGrips)
     {
-      return m_objects.Where(o => !o.IsDeleted && o.IsSelected(false) != 0).ToList();
+      var selected = m_objects.Where(o => !o.IsDeleted && o.IsSelected(false) != 0).ToList();
+      if (includeGrips)
+        selected.AddRange(m_objects.Where(o => !o.IsDeleted && o.GripsOn).SelectMany(o => o.GetGrips() ?? new GripObject[0]).Where(g => g.IsSelected(false) != 0));
+      return selected;
+    }
+    /// <summary>Puts the moved surface grips of the object back into its geometry; the changed object, or null.</summary>
+    public RhinoObject GripUpdate(RhinoObject rhinoObject, bool deleteOriginal)
+    {
+      var srf = rhinoObject?.SurfaceGrips();
+      var grips = rhinoObject?.GetGrips();
+      if (srf == null || grips == null || !grips.Any(g => g.Moved)) return null;
+      foreach (var g in grips)
+        if (g.GetSurfaceCVIndices(out var cv) == 1) srf.Points.SetPoint(cv[0].Item1, cv[0].Item2, g.CurrentLocation);
+      if (!Replace(rhinoObject.Id, rhinoObject.Geometry is Brep ? (GeometryBase)srf.ToBrep() : srf)) return null;
+      var updated = FindId(rhinoObject.Id);
+      updated.ResetSurfaceGrips();
+      return updated;
     }
     public bool SelectedObjectsExist(ObjectType objectType, bool checkSubObjects)
     {

@@ -46,6 +46,28 @@ namespace Rhino.UI.Controls
       set { if (m_alternate_text == value) return; m_alternate_text = value; AlternateTextChanged?.Invoke(this, EventArgs.Empty); }
     }
     public bool IsAlternateTextVisible { get; set; }
+    /// <summary>Text shown before the number (e.g. a delta sign).</summary>
+    public string Prefix { get; set; }
+    /// <summary>The box's text: the number as shown.</summary>
+    public string Text { get => Value.ToString(System.Globalization.CultureInfo.InvariantCulture); set { if (double.TryParse(value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out var v)) Value = v; } }
+    /// <summary>True when Enter in the box, inside a panel, commits the value.</summary>
+    public bool WantReturnInPanel { get; set; }
+    /// <summary>True to show the number as a distance in the set length units.</summary>
+    public bool UseDistanceDisplayMode { get; set; }
+    public DistanceDisplayMode DistanceDisplayMode { get; private set; }
+    public void SetFormatLengthUnits(UnitSystem units, DistanceDisplayMode mode) { UnitSystem = units; DistanceDisplayMode = mode; }
+    /// <summary>Reads the typed text; raises TextChanged when it changes.</summary>
+    public UnitParsingTextProvider UnitParsingProvider { get; } = new UnitParsingTextProvider();
+    public sealed class UnitParsingTextProvider
+    {
+      public event EventHandler TextChanged;
+      internal void RaiseTextChanged() { TextChanged?.Invoke(this, EventArgs.Empty); }
+    }
+    /// <summary>Raised when Increment is set to a new step.</summary>
+    public event EventHandler IncrementChanged;
+    public new double Increment { get => base.Increment; set { if (base.Increment == value) return; base.Increment = value; IncrementChanged?.Invoke(this, EventArgs.Empty); } }
+    /// <summary>Sets the field when the value differs; true when it changed.</summary>
+    protected bool SetProperty<T>(T value, ref T field) { if (System.Collections.Generic.EqualityComparer<T>.Default.Equals(field, value)) return false; field = value; return true; }
     /// <summary>True to show the number again once the value changes.</summary>
     public bool HideAlternateTextWhenValueChanges { get; set; }
     /// <summary>The ways the stepper may step from the current value.</summary>

@@ -47,6 +47,7 @@ namespace Rhino.UI.Controls
     /// <summary>The label and the control, the control's cell taking the spare width when scaleControl.</summary>
     public static TableRow LabelRow(string label, Control control, bool scaleControl) { return new TableRow(NewLabel(label), new TableCell(control, scaleControl)); }
     public static TableLayout LabelTableLayout(string label, Control control) { return new TableLayout(LabelRow(label, control)); }
+    public static TableLayout LabelTableLayout(string label, Control control, bool scaleControl) { return new TableLayout(LabelRow(label, control, scaleControl)); }
     public static Button NewFileOpenImageButton() { return new Button { Text = "..." }; }
     public static NumericUpDownByOrderOfMagnitude NewNumericUpDownByOrderOfMagnitude(double value, bool snapForSizingMode)
     {

@@ -5,5 +5,6 @@ namespace Rhino.UI.Controls
   {
     public StaticAlignedLabel() { }
     public StaticAlignedLabel(string text) { Text = text; }
+    public StaticAlignedLabel(Eto.Forms.TextAlignment alignment) { TextAlignment = alignment; }
   }
 }

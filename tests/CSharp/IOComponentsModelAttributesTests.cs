@@ -1,0 +1,78 @@
+using System.Linq;
+using Grasshopper.Kernel;
+using Grasshopper.Rhinoceros;
+using Xunit;
+using static Tests.ComponentDocument;
+
+namespace Tests
+{
+  /// <summary>
+  /// The model-attribute components of part 032 (IOComponents.gha) that stand only in
+  /// ModelAttributes/: unit conversion and unit systems, placed in a document and solved.
+  /// </summary>
+  public class IOComponentsModelAttributesTests
+  {
+    static readonly object Server = Grasshopper.Instances.ComponentServer;
+
+    const string ConvertUnits = "{A3A15B59-10F5-4625-8086-7D36F90E7C3C}";
+    const string UnitSystemComponent = "{C14E5CC8-AA4E-48EC-B95B-39F96DD36D79}";
+
+    /// <summary>Places the component with all its inputs and outputs shown (as added from its menu).</summary>
+    static IGH_Component PlaceAll(string id)
+    {
+      var c = Place(id);
+      var zui = (IGH_VariableParameterComponent)c;
+      foreach (var side in new[] { GH_ParameterSide.Input, GH_ParameterSide.Output })
+      {
+        var list = side == GH_ParameterSide.Input ? c.Params.Input : c.Params.Output;
+        for (int i = 0; i <= list.Count; i++)
+          while (zui.CanInsertParameter(side, i))
+          {
+            var param = zui.CreateParameter(side, i);
+            if (side == GH_ParameterSide.Input) c.Params.RegisterInputParam(param, i); else c.Params.RegisterOutputParam(param, i);
+            i++;
+          }
+      }
+      zui.VariableParameterMaintenance();
+      return c;
+    }
+
+    static int Input(IGH_Component c, string name) => c.Params.IndexOfInputParam(name);
+    static object Output(IGH_Component c, string name) => Values(c, c.Params.IndexOfOutputParam(name)).Single();
+
+    [Fact]
+    public void ConvertUnitsTurnsMillimetresIntoMetres()
+    {
+      var c = PlaceAll(ConvertUnits);
+      Set(c, Input(c, "Data"), 2500.0);
+      Set(c, Input(c, "Source"), new ModelUnitSystem(ModelUnitSystem.Value.Millimeters));
+      Set(c, Input(c, "Target"), new ModelUnitSystem(ModelUnitSystem.Value.Meters));
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning));
+      Assert.Equal(2.5, (double)Values(c, 0).Single(), 9);
+    }
+
+    [Fact]
+    public void UnitSystemScalesFeetByAFactor()
+    {
+      var c = PlaceAll(UnitSystemComponent);
+      Set(c, Input(c, "Unit System"), new ModelUnitSystem(ModelUnitSystem.Value.Feet));
+      Set(c, Input(c, "Factor"), 2.0);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning));
+      Assert.Equal(0.6096, (double)Output(c, "Meters"), 9);
+    }
+
+    [Fact]
+    public void ConvertUnitsWarnsOnTextThatIsNoNumber()
+    {
+      var c = PlaceAll(ConvertUnits);
+      Set(c, Input(c, "Data"), "wide");
+      Set(c, Input(c, "Source"), new ModelUnitSystem(ModelUnitSystem.Value.Millimeters));
+      Set(c, Input(c, "Target"), new ModelUnitSystem(ModelUnitSystem.Value.Meters));
+      c.OnPingDocument().NewSolution(false);
+      Assert.Contains("is not supported", Messages(c, GH_RuntimeMessageLevel.Warning));
+      Assert.Empty(Values(c, 0));
+    }
+  }
+}
