@@ -16,6 +16,8 @@ namespace Tests
 
     const string ConvertUnits = "{A3A15B59-10F5-4625-8086-7D36F90E7C3C}";
     const string UnitSystemComponent = "{C14E5CC8-AA4E-48EC-B95B-39F96DD36D79}";
+    const string ContentIdentity = "{F03F9435-810E-4AFA-8A9B-ED4132554730}";
+    const string ElementUserText = "{3da3fd40-b2fb-483c-8d1a-1b557eba66cd}";
 
     /// <summary>Places the component with all its inputs and outputs shown (as added from its menu).</summary>
     static IGH_Component PlaceAll(string id)
@@ -61,6 +63,38 @@ namespace Tests
       c.OnPingDocument().NewSolution(false);
       Assert.Equal("", Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning));
       Assert.Equal(0.6096, (double)Output(c, "Meters"), 9);
+    }
+
+    [Fact]
+    public void ContentIdentityRenamesALayerAndSplitsItsTags()
+    {
+      var c = PlaceAll(ContentIdentity);
+      var layer = new Grasshopper.Rhinoceros.Model.ModelLayer(new Grasshopper.Rhinoceros.Model.ModelLayer.Attributes { Path = "Walls" });
+      Set(c, Input(c, "Content"), layer);
+      Set(c, Input(c, "Parent"), "Site::Block");
+      Set(c, Input(c, "Name"), "Doors");
+      Set(c, Input(c, "Tags"), "wood", "oak");
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning));
+      Assert.Equal("Site::Block::Doors", ((ModelContent)Output(c, "Content")).Path.ToString());
+      Assert.Equal("Doors", Output(c, "Name"));
+      Assert.Equal(new object[] { "wood", "oak" }, Values(c, c.Params.IndexOfOutputParam("Tags")).ToArray());
+      Assert.Equal("Walls", layer.Path.ToString());
+    }
+
+    [Fact]
+    public void ElementUserTextMergesPairsIntoALayer()
+    {
+      var c = PlaceAll(ElementUserText);
+      var attributes = new Grasshopper.Rhinoceros.Model.ModelLayer.Attributes { Path = "Walls" };
+      attributes.UserText = new ModelUserText(new System.Collections.Generic.Dictionary<string, string> { { "fire", "F30" } });
+      Set(c, Input(c, "Content"), new Grasshopper.Rhinoceros.Model.ModelLayer(attributes));
+      Set(c, Input(c, "Keys"), "load", "use");
+      Set(c, Input(c, "Values"), "5kN");
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning));
+      Assert.Equal(new object[] { "fire", "load", "use" }, Values(c, c.Params.IndexOfOutputParam("Keys")).ToArray());
+      Assert.Equal(new object[] { "F30", "5kN", "5kN" }, Values(c, c.Params.IndexOfOutputParam("Values")).ToArray());
     }
 
     [Fact]

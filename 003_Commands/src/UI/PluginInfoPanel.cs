@@ -36,16 +36,20 @@ namespace Commands.UI
                 Font = EtoFonts.BoldHeadingFont,
                 TextAlignment = TextAlignment.Center,
                 Wrap = WrapMode.Word
-            }.BindDataContext(c => c.Text, (PluginInformation m) => m.Name);
+            };
+            plugin_label.BindDataContext(c => c.Text, (PluginInformation m) => m.Name);
             // Double-clicking the name reveals the plug-in file, the same as the File Name link in
             // the details dialog.
             plugin_label.MouseDoubleClick += (sender, args) => MenuOpenContainingFolder_Click();
 
-            var organization_label = new Label { Font = EtoFonts.NormalFont, Wrap = WrapMode.Word, TextAlignment = TextAlignment.Center }.BindDataContext(c => c.Text, (PluginInformation m) => m.Organization);
-            var version_label = new Label { TextAlignment = TextAlignment.Center }.BindDataContext(c => c.Text, (PluginInformation m) => m.Version);
+            var organization_label = new Label { Font = EtoFonts.NormalFont, Wrap = WrapMode.Word, TextAlignment = TextAlignment.Center };
+            organization_label.BindDataContext(c => c.Text, (PluginInformation m) => m.Organization);
+            var version_label = new Label { TextAlignment = TextAlignment.Center };
+            version_label.BindDataContext(c => c.Text, (PluginInformation m) => m.Version);
             // The package-manager text is bound from the model, which replaces the initial
             // localized text once DataContext is set.
-            var label = new Label { Text = Localization.LocalizeString("Installed by Package Manager", 2200) }.BindDataContext(c => c.Text, (PluginInformation m) => m.PackageManagerText);
+            var label = new Label { Text = Localization.LocalizeString("Installed by Package Manager", 2200) };
+            label.BindDataContext(c => c.Text, (PluginInformation m) => m.PackageManagerText);
             label.TextColor = Colors.DarkGreen;
             label.TextAlignment = TextAlignment.Center;
             label.VerticalAlignment = VerticalAlignment.Center;
@@ -64,7 +68,8 @@ namespace Commands.UI
             };
 
             // The 2X icon image is bound so the header stays sharp on high-density displays.
-            var icon = new ImageView().BindDataContext(c => c.Image, (PluginInformation m) => m.IconImage2X);
+            var icon = new ImageView();
+            icon.BindDataContext(c => c.Image, (PluginInformation m) => m.IconImage2X);
             // The icon uses the same double-click shortcut as the name label.
             icon.MouseDoubleClick += (sender, args) => MenuOpenContainingFolder_Click();
 
@@ -79,7 +84,8 @@ namespace Commands.UI
                 }
             };
 
-            var description_text_box = new TextArea { ReadOnly = true }.BindDataContext(c => c.Text, (PluginInformation m) => m.Info.Description);
+            var description_text_box = new TextArea { ReadOnly = true };
+            description_text_box.BindDataContext(c => c.Text, (PluginInformation m) => m.Info.Description);
             // The read-only description box takes the surrounding background so it reads as text
             // rather than an input field.
             description_text_box.BackgroundColor = columns.BackgroundColor;
@@ -96,7 +102,8 @@ namespace Commands.UI
             var type_listbox = new ListBox
             {
                 BackgroundColor = layout_border.BackgroundColor
-            }.BindDataContext(c => c.DataStore, (PluginInformation m) => m.FileTypeDescriptionsList);
+            };
+            type_listbox.BindDataContext(c => c.DataStore, (PluginInformation m) => m.FileTypeDescriptionsList);
 
             // On macOS these controls get fixed heights, as the table rows alone do not size them
             // there.

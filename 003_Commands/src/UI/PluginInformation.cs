@@ -163,10 +163,10 @@ public class PluginInformation : ViewModel
       case PlugInType.Render:
         icon = Icons.TryGet(ResourceIds.PluginRenderSvg, size);
         break;
-      case PlugInType.Import:
+      case PlugInType.FileImport:
         icon = Icons.TryGet(ResourceIds.PluginImportSvg, size);
         break;
-      case PlugInType.Export:
+      case PlugInType.FileExport:
         icon = Icons.TryGet(ResourceIds.PluginExportSvg, size);
         break;
       case PlugInType.DisplayPipeline:

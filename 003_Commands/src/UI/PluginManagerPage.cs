@@ -26,7 +26,7 @@ namespace Commands.UI
     private System.Drawing.Image m_page_image;
     public override System.Drawing.Image PageImage => m_page_image ??= Rhino.Resources.Assets.Rhino.SystemDrawing.Bitmaps.TryGet(Rhino.Resources.ResourceIds.MRPlugInSvg, new System.Drawing.Size(128, 128));
 
-    public override string LocalPageTitle => Localization.LocalizeString("Plug-ins", typeof(Commands.UI.PluginManagerPage).Assembly, 1286);
+    public override string LocalPageTitle => Localization.LocalizeString("Plug-ins", typeof(PluginManagerPage).Assembly, 1286);
 
     public override object PageControl => m_page_control ??= new PluginManagerPanel();
 

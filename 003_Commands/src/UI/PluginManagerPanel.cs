@@ -244,7 +244,7 @@ namespace Commands.UI
 
     private string BrowseForPlugin()
     {
-      var dlg = new OpenFileDialog
+      var dlg = new Eto.Forms.OpenFileDialog
       {
         MultiSelect = false,
         Title = Rhino.UI.Localization.LocalizeString("Load Plug-in", 1375),
@@ -345,7 +345,7 @@ namespace Commands.UI
     private string BrowseForPackage()
     {
       var filter = new FileFilter(Rhino.UI.Localization.LocalizeString("Package (*.yak)", 4029), ".yak");
-      var dlg = new OpenFileDialog
+      var dlg = new Eto.Forms.OpenFileDialog
       {
         MultiSelect = false,
         Title = Rhino.UI.Localization.LocalizeString("Install Package", 4030),

@@ -20,7 +20,7 @@ namespace Rhino.Runtime.Code.Registry
         where TRegistryQuery : IRegistryQuery<TItem, TItemSpec, TRegistryQuery>
     {
         /// <summary>
-        /// Readonly access to internal registry
+        /// The internal registry; derived queries may replace it with a filtered copy
         /// </summary>
         protected IDictionary<TItemId, TItem> m_registry;
 

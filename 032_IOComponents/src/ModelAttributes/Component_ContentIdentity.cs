@@ -135,7 +135,7 @@ namespace IOComponents.ModelAttributes
 
         public override GH_Exposure Exposure => GH_Exposure.secondary;
         public override Guid ComponentGuid => new Guid("{F03F9435-810E-4AFA-8A9B-ED4132554730}");
-        protected override System.Drawing.Bitmap Icon => Res_ObjectIcons.ContentDetails_24x24;
+        protected override System.Drawing.Bitmap Icon => Properties.Resources.ContentInformation_24x24;
 
         #endregion
 
@@ -154,7 +154,7 @@ namespace IOComponents.ModelAttributes
         {
             int autoI = 0;
             // Inputs
-            if (!TryGetData<GH_ModelContent>(DA, inputs[autoI++]?.Name, out var content)) return;
+            if (!TryGetData<ModelContent>(DA, inputs[autoI++]?.Name, out var content)) return;
             if (!TryGetData<string>(DA, inputs[autoI++]?.Name, out var parent)) return;
             if (!TryGetData<string>(DA, inputs[autoI++]?.Name, out var name)) return;
             if (!TryGetData<string>(DA, inputs[autoI++]?.Name, out var notes)) return;
@@ -169,7 +169,7 @@ namespace IOComponents.ModelAttributes
                     // Each segment between separators must be a valid component name. Empty
                     // segments are dropped first, so leading, trailing or doubled separators are
                     // not rejected here.
-                    if (parent.Split(GH_ModelContent.NamePathSeparators, StringSplitOptions.RemoveEmptyEntries)
+                    if (parent.Split(new[] { ModelContentName.Separator }, StringSplitOptions.RemoveEmptyEntries)
                           .Any(x => !ModelComponent.IsValidComponentName(x)))
                     {
                         AddRuntimeMessage(GH_RuntimeMessageLevel.Error, $"'{parent}' is not a valid parent path.");
@@ -181,7 +181,7 @@ namespace IOComponents.ModelAttributes
                 // that contains a path separator, as well as one made only of separators.
                 if (name is object)
                 {
-                    var splits = name.Split(GH_ModelContent.NamePathSeparators, StringSplitOptions.RemoveEmptyEntries);
+                    var splits = name.Split(new[] { ModelContentName.Separator }, StringSplitOptions.RemoveEmptyEntries);
                     if (!ModelComponent.IsValidComponentName(name) || splits.Length != 1)
                     {
                         AddRuntimeMessage(GH_RuntimeMessageLevel.Error, $"'{name}' is not a valid content name.");
@@ -196,7 +196,7 @@ namespace IOComponents.ModelAttributes
                 // Each field is replaced only when its input is supplied. An unconnected input
                 // leaves the existing value. An empty string still overwrites it.
                 if (parent is object)
-                    attr.ParentName = parent;
+                    attr.Parent = parent;
 
                 if (name is object)
                     attr.Name = name;
@@ -209,18 +209,18 @@ namespace IOComponents.ModelAttributes
                 if (tags is object)
                     attr.Tags = string.Join(";", tags);
 
-                content = attr.ToGoo() as GH_ModelContent;
+                content = ModelContent.Cast(attr);
             }
 
             // Outputs
             int autoO = 0;
             TrySetData(DA, outputs[autoO++]?.Name, () => content);
-            TrySetData(DA, outputs[autoO++]?.Name, () => content?.ParentName);
-            TrySetData(DA, outputs[autoO++]?.Name, () => content?.Name);
+            TrySetData(DA, outputs[autoO++]?.Name, () => content?.Parent.ToString());
+            TrySetData(DA, outputs[autoO++]?.Name, () => content?.Name.ToString());
             TrySetData(DA, outputs[autoO++]?.Name, () => content?.Notes);
             // Splitting drops empty entries, so empty tags and trailing separators do not come
             // back as blank tags.
-            TrySetDataList(DA, outputs[autoO++]?.Name, () => content.Tags?.Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries));
+            TrySetDataList(DA, outputs[autoO++]?.Name, () => ((string)content.Tags)?.Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries));
         }
     }
 }

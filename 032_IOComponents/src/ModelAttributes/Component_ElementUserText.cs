@@ -213,7 +213,7 @@ namespace IOComponents.ModelAttributes
       retrievedKeyValues |= GetDataList(DA, inputs[inputIndex++].Param.Name, out string[] keys);
       retrievedKeyValues |= GetDataList(DA, inputs[inputIndex++].Param.Name, out string[] values);
 
-      var modelComponent = goo as Grasshopper.Rhinoceros.GH_ModelComponentContent;
+      var modelComponent = goo as Grasshopper.Rhinoceros.ModelComponentContent;
       // Non-component content produces a warning and no outputs.
       if (modelComponent == null)
       {
@@ -223,23 +223,25 @@ namespace IOComponents.ModelAttributes
 
       if (retrievedKeyValues)
       {
-        var attributes = modelComponent?.ToAttributes();
+        var attributes = (Grasshopper.Rhinoceros.ModelComponentContent.Attributes)modelComponent?.ToAttributes();
         if (keys != null)
         {
-          if (attributes.UserText == null)
-            attributes.UserText = new System.Collections.Generic.SortedList<string, string>();
+          // The entries are edited on a copy, which is stored back into the attributes below.
+          var userText = new System.Collections.Generic.SortedList<string, string>();
+          foreach (var item in attributes.UserText)
+            userText[item.Key] = item.Value;
 
           // Remove mode uses only the keys; any values supplied are ignored.
           if (Mode == UserTextMode.Remove)
           {
             foreach (var key in keys)
-              attributes.UserText.Remove(key);
+              userText.Remove(key);
           }
           else if (values != null)
           {
             // Replace clears the existing entries before the pairs are written.
             if (Mode == UserTextMode.Replace)
-              attributes.UserText.Clear();
+              userText.Clear();
 
             // Pairs keys with values; by its name ZipOrLast reuses the last of the shorter list,
             // so one value can be applied to many keys.
@@ -252,25 +254,27 @@ namespace IOComponents.ModelAttributes
               if (!string.IsNullOrWhiteSpace(key))
               {
                 if (value == null)
-                  attributes.UserText.Remove(key);
+                  userText.Remove(key);
                 else
-                  attributes.UserText[key] = value;
+                  userText[key] = value;
               }
             }
           }
+
+          attributes.UserText = new Grasshopper.Rhinoceros.ModelUserText(userText);
         }
 
         // Rebuilds the goo from the edited attributes, so the output is a new object and not the
         // input instance.
-        modelComponent = attributes.ToGoo() as Grasshopper.Rhinoceros.GH_ModelComponentContent;
+        modelComponent = Grasshopper.Rhinoceros.ModelContent.Cast(attributes) as Grasshopper.Rhinoceros.ModelComponentContent;
       }
 
       var outputIndex = 0;
 
       TrySetData(DA, outputs[outputIndex++].Param.Name, () => modelComponent);
-      // UserText may be null, and then the keys and values outputs receive nothing.
-      TrySetDataList(DA, outputs[outputIndex++].Param.Name, () => modelComponent?.UserText?.Keys);
-      TrySetDataList(DA, outputs[outputIndex++].Param.Name, () => modelComponent?.UserText?.Values);
+      // UserText may be empty, and then the keys and values outputs receive nothing.
+      TrySetDataList(DA, outputs[outputIndex++].Param.Name, () => modelComponent?.UserText.Keys);
+      TrySetDataList(DA, outputs[outputIndex++].Param.Name, () => modelComponent?.UserText.Values);
     }
   }
 }

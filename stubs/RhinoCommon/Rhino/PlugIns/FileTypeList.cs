@@ -22,6 +22,9 @@ namespace Rhino.PlugIns
     /// <summary>The extension patterns of each type, joined by ';' ("*.obj").</summary>
     internal string[] Patterns => m_types.ConvertAll(t => string.Join(";", System.Array.ConvertAll(t.Value, e => "*." + e))).ToArray();
 
+    /// <summary>The description of each type.</summary>
+    internal string[] Descriptions => m_types.ConvertAll(t => t.Key).ToArray();
+
     /// <summary>The index of the type with the extension (".pdf" or "pdf"), or -1.</summary>
     internal int IndexOf(string extension)
     {

@@ -111,11 +111,62 @@ namespace Rhino.PlugIns
     /// <summary>Plug-ins are loaded by the host at start; true when the one with the id is loaded.</summary>
     public static bool LoadPlugIn(Guid pluginId) { return Find(pluginId) != null; }
     /// <summary>True, with its id, when the plug-in file is one the host loaded at start.</summary>
-    public static bool LoadPlugIn(string path, out Guid plugInId)
+    public static LoadPlugInResult LoadPlugIn(string path, out Guid plugInId)
     {
       var p = s_loaded.Find(x => !string.IsNullOrEmpty(path) && string.Equals(System.IO.Path.GetFullPath(x.GetType().Assembly.Location), System.IO.Path.GetFullPath(path), StringComparison.OrdinalIgnoreCase));
       plugInId = p?.Id ?? Guid.Empty;
-      return p != null;
+      return p != null ? LoadPlugInResult.SuccessAlreadyLoaded : LoadPlugInResult.ErrorUnknown;
+    }
+    /// <summary>True when the plug-in with the id is loaded (the host loads all at start).</summary>
+    public static bool LoadPlugIn(Guid pluginId, bool loadQuietly, bool forceLoad) { return Find(pluginId) != null; }
+
+    static readonly HashSet<Guid> s_load_protected = new HashSet<Guid>();
+    /// <summary>Whether the host asks before loading a plug-in set not to load.</summary>
+    public static bool AskOnLoadProtection { get; set; }
+    /// <summary>Sets whether the plug-in may load (false: it is set not to load at the next start).</summary>
+    public static void SetLoadProtection(Guid pluginId, bool loadEnabled)
+    {
+      if (loadEnabled) s_load_protected.Remove(pluginId); else s_load_protected.Add(pluginId);
+    }
+    /// <summary>True when the plug-in is known; loadProtected tells whether it is set not to load.</summary>
+    public static bool GetLoadProtection(Guid pluginId, out bool loadProtected)
+    {
+      loadProtected = s_load_protected.Contains(pluginId);
+      return GetPlugInInfo(pluginId) != null;
+    }
+    /// <summary>True when the plug-in is installed; loaded tells whether it is loaded, loadProtected whether it is set not to load.</summary>
+    public static bool PlugInExists(Guid id, out bool loaded, out bool loadProtected)
+    {
+      loaded = Find(id) != null;
+      loadProtected = s_load_protected.Contains(id);
+      return GetPlugInInfo(id) != null;
+    }
+    /// <summary>The names of the installed plug-ins.</summary>
+    public static string[] GetInstalledPlugInNames() { return new List<string>(GetInstalledPlugIns(true).Values).ToArray(); }
+    /// <summary>The names of the installed plug-ins of the kinds given; disabled ones only when asked.</summary>
+    public static string[] GetInstalledPlugInNames(PlugInType typeFilter, bool loaded, bool unloaded)
+    {
+      var names = new List<string>();
+      foreach (var kv in GetInstalledPlugIns(true))
+      {
+        var info = GetPlugInInfo(kv.Key);
+        if ((info.PlugInType & typeFilter) == 0) continue;
+        bool isLoaded = Find(kv.Key) != null || info.IsLoaded;
+        if (isLoaded ? loaded : unloaded) names.Add(kv.Value);
+      }
+      return names.ToArray();
+    }
+    /// <summary>The id of the installed plug-in with the name, or Guid.Empty.</summary>
+    public static Guid IdFromName(string pluginName)
+    {
+      foreach (var kv in GetInstalledPlugIns(true)) if (kv.Value == pluginName) return kv.Key;
+      return Guid.Empty;
+    }
+    /// <summary>The English names of the commands of the plug-in with the id.</summary>
+    public static string[] GetEnglishCommandNames(Guid pluginId)
+    {
+      var info = GetPlugInInfo(pluginId);
+      return info == null ? new string[0] : info.CommandNames;
     }
     public static PersistentSettings GetPluginSettings(Guid plugInId, bool load) { return plugInId == RhinoApp.CurrentRhinoId ? PersistentSettings.RhinoAppSettings : PersistentSettings.FromPlugInId(plugInId); }
     public static PlugIn Find(Guid pluginId)

@@ -11,7 +11,9 @@ namespace Rhino.PlugIns
       var asm = plugin.Assembly;
       Description = Attr<System.Reflection.AssemblyDescriptionAttribute>(asm)?.Description ?? string.Empty;
       Organization = Attr<System.Reflection.AssemblyCompanyAttribute>(asm)?.Company ?? string.Empty;
-      if (plugin is FileExportPlugIn export) { PlugInType = PlugInType.FileExport; FileTypeExtensions = export.FileTypes.Patterns; }
+      if (plugin is FileExportPlugIn export) { PlugInType = PlugInType.FileExport; FileTypeExtensions = export.FileTypes.Patterns; FileTypeDescriptions = export.FileTypes.Descriptions; }
+      CommandNames = Array.ConvertAll(plugin.GetCommands(), c => c.EnglishName);
+      PlugInLoadTime = plugin.LoadTime;
     }
     /// <summary>An export plug-in shipped with the host, writing the files of the extension patterns ("*.obj").</summary>
     internal PlugInInfo(Guid id, string name, string[] extensions)
@@ -38,6 +40,21 @@ namespace Rhino.PlugIns
     public PlugInType PlugInType { get; } = PlugInType.Utility;
     /// <summary>The extension patterns a file plug-in reads or writes ("*.obj"); none for other plug-ins.</summary>
     public string[] FileTypeExtensions { get; } = new string[0];
+    /// <summary>The descriptions of the file types a file plug-in reads or writes; none for other plug-ins.</summary>
+    public string[] FileTypeDescriptions { get; } = new string[0];
+    /// <summary>The English names of the commands the plug-in registered.</summary>
+    public string[] CommandNames { get; } = new string[0];
+    /// <summary>When the plug-in loads.</summary>
+    public PlugInLoadTime PlugInLoadTime { get; } = PlugInLoadTime.AtStartup;
+    /// <summary>The developer's postal address, country, phone, fax, web site and update address; assemblies carry none, so they are empty.</summary>
+    public string Address => string.Empty;
+    public string Country => string.Empty;
+    public string Phone => string.Empty;
+    public string Fax => string.Empty;
+    public string WebSite => string.Empty;
+    public string UpdateUrl => string.Empty;
+    /// <summary>Where the host keeps the plug-in's settings; the stand-in host keeps them by id.</summary>
+    public string RegistryPath => "Plug-ins\\" + Id.ToString();
     public bool IsDotNet => true;
     /// <summary>Whether the user has set the plug-in not to load; the stand-in host protects none, and none loads silently.</summary>
     public bool IsLoadProtected(out bool loadSilently) { loadSilently = false; return false; }

@@ -63,6 +63,14 @@ namespace Rhino.UI
         return new Eto.Drawing.Bitmap(stream);
       }
     }
+    /// <summary>As ToEto, disposing the picture after when asked.</summary>
+    public static Eto.Drawing.Bitmap ToEto(this System.Drawing.Bitmap bitmap, bool disposeBitmap)
+    {
+      if (bitmap == null) return null;
+      var result = bitmap.ToEto();
+      if (disposeBitmap) bitmap.Dispose();
+      return result;
+    }
     /// <summary>As ToEto, the clear parts of the picture taking the given colour first.</summary>
     public static Eto.Drawing.Bitmap ToEto(this System.Drawing.Bitmap bitmap, Eto.Drawing.Color transparentColor)
     {

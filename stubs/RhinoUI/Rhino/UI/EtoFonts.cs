@@ -6,6 +6,7 @@ namespace Rhino.UI
     public static Eto.Drawing.Font NormalFont => Eto.Drawing.SystemFonts.Default();
     public static Eto.Drawing.Font BoldFont => Eto.Drawing.SystemFonts.Bold();
     public static Eto.Drawing.Font BoldHeadingFont => GetUiFont(Fonts.Style.Bold, Fonts.Size.Large);
+    public static Eto.Drawing.Font HeadingFont => GetUiFont(Fonts.Style.Normal, Fonts.Size.Large);
 
     /// <summary>The UI font family in the style and size.</summary>
     public static Eto.Drawing.Font GetUiFont(Fonts.Style style, Fonts.Size size)
