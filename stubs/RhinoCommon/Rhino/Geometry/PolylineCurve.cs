@@ -14,8 +14,18 @@ namespace Rhino.Geometry
     /// hullIndices gives the input index of each hull vertex. Null for fewer than three points not all in a line.</summary>
     public static PolylineCurve CreateConvexHull2d(Point2d[] points, out int[] hullIndices)
     {
-      hullIndices = new int[0];
-      if (points == null || points.Length < 3) return null;
+      hullIndices = ConvexHull2dIndices(points, 0.0);
+      if (hullIndices.Length == 0) return null;
+      var hull = hullIndices;
+      var pts = hull.Select(i => new Point3d(points[i].X, points[i].Y, 0)).ToList();
+      pts.Add(pts[0]);
+      return new PolylineCurve(pts);
+    }
+    /// <summary>The input indices of the counter-clockwise convex hull (monotone chain), dropping points within the
+    /// tolerance of a hull side; empty for fewer than three points off one line.</summary>
+    internal static int[] ConvexHull2dIndices(Point2d[] points, double tolerance)
+    {
+      if (points == null || points.Length < 3) return new int[0];
       var order = Enumerable.Range(0, points.Length).OrderBy(i => points[i].X).ThenBy(i => points[i].Y).ToList();
       double Cross(int o, int a, int b) { return (points[a].X - points[o].X) * (points[b].Y - points[o].Y) - (points[a].Y - points[o].Y) * (points[b].X - points[o].X); }
       var hull = new List<int>();
@@ -24,17 +34,13 @@ namespace Rhino.Geometry
         int start = hull.Count;
         foreach (var i in order)
         {
-          while (hull.Count >= start + 2 && Cross(hull[hull.Count - 2], hull[hull.Count - 1], i) <= 0) hull.RemoveAt(hull.Count - 1);
+          while (hull.Count >= start + 2 && Cross(hull[hull.Count - 2], hull[hull.Count - 1], i) <= tolerance * Math.Max(points[hull[hull.Count - 2]].DistanceTo(points[i]), RhinoMath.ZeroTolerance)) hull.RemoveAt(hull.Count - 1);
           hull.Add(i);
         }
         hull.RemoveAt(hull.Count - 1);
         order.Reverse();
       }
-      if (hull.Count < 3) return null;
-      hullIndices = hull.ToArray();
-      var pts = hull.Select(i => new Point3d(points[i].X, points[i].Y, 0)).ToList();
-      pts.Add(pts[0]);
-      return new PolylineCurve(pts);
+      return hull.Count < 3 ? new int[0] : hull.ToArray();
     }
     public PolylineCurve(IEnumerable<Point3d> points) { m_points = new Polyline(points); }
     public PolylineCurve(PolylineCurve other) { m_points = new Polyline(other.m_points); m_t = other.m_t == null ? null : new List<double>(other.m_t); }

@@ -27,7 +27,8 @@ namespace Rhino.Geometry
     public static bool TrySmallestEnclosingTriangle(IEnumerable<Point2d> points, double tolerance, out Triangle3d triangle)
     {
       triangle = new Triangle3d();
-      var hull = ConvexHull(points?.ToList() ?? new List<Point2d>(), Math.Max(tolerance, RhinoMath.ZeroTolerance));
+      var all = points?.ToArray() ?? new Point2d[0];
+      var hull = PolylineCurve.ConvexHull2dIndices(all, Math.Max(tolerance, RhinoMath.ZeroTolerance)).Select(k => all[k]).ToList();
       if (hull.Count < 3) return false;
 
       // Outward normal angles of the hull edges: the directions where a supporting line is flush.
@@ -123,33 +124,6 @@ namespace Rhino.Geometry
       double det = a1 * b2 - a2 * b1;
       if (Math.Abs(det) < 1e-14) return null;
       return new Point2d((hp * b2 - hq * b1) / det, (a1 * hq - a2 * hp) / det);
-    }
-
-    /// <summary>The counter-clockwise convex hull (monotone chain), dropping points within the tolerance of a hull side.</summary>
-    static List<Point2d> ConvexHull(List<Point2d> points, double tolerance)
-    {
-      var p = points.OrderBy(x => x.X).ThenBy(x => x.Y).ToList();
-      if (p.Count < 3) return p;
-      Func<Point2d, Point2d, Point2d, double> cross = (o, a, b) => (a.X - o.X) * (b.Y - o.Y) - (a.Y - o.Y) * (b.X - o.X);
-      var hull = new List<Point2d>();
-      for (int pass = 0; pass < 2; pass++)
-      {
-        int start = hull.Count;
-        foreach (var q in pass == 0 ? p : Enumerable.Reverse(p))
-        {
-          while (hull.Count >= start + 2)
-          {
-            var o = hull[hull.Count - 2];
-            var a = hull[hull.Count - 1];
-            double len = o.DistanceTo(q);
-            if (cross(o, a, q) > tolerance * Math.Max(len, RhinoMath.ZeroTolerance)) break;
-            hull.RemoveAt(hull.Count - 1);
-          }
-          hull.Add(q);
-        }
-        hull.RemoveAt(hull.Count - 1);
-      }
-      return hull;
     }
   }
 }
