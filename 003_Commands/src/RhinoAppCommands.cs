@@ -42,11 +42,10 @@ namespace Commands
 		internal static extern void RhCmn_PropertiesEditor_SetLoadPagesHook(uint docSeraialNumber, Guid id, [MarshalAs(UnmanagedType.I1)] bool isStaticProc, IntPtr proc);
 
 		/// <summary>
-		/// The path goes over as a UTF-16 string, and the result comes back as a one-byte bool.
+		/// The host's text-only audit log of the model file at the path, written into the string holder.
 		/// </summary>
-		[DllImport("rhcommon_c", CallingConvention = CallingConvention.Cdecl)]
-		[return: MarshalAs(UnmanagedType.I1)]
-		internal static extern bool RhCmn_Audit3dmFileLegacyLog([MarshalAs(UnmanagedType.LPWStr)] string path, [MarshalAs(UnmanagedType.I1)] bool listUserDataIds, IntPtr pOnWString);
+		internal static bool RhCmn_Audit3dmFileLegacyLog(string path, bool listUserDataIds, IntPtr pOnWString)
+			=> UnsafeNativeMethods.RhCmn_Audit3dmFileLegacyLog(path, listUserDataIds, pOnWString);
 	}
 }
 

@@ -3,6 +3,7 @@ using Rhino;
 using Rhino.Commands;
 using Rhino.DocObjects;
 using Rhino.Geometry;
+using Rhino.Display;
 
 namespace Commands.Commands
 {

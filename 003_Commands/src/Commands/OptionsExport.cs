@@ -13,6 +13,7 @@ using Rhino.UI.Internal;
 using Rhino.UI.Internal.TabPanels;
 using Rhino.UI.Internal.TabPanels.IO;
 using ImportExportSettings;
+using SaveFileDialog = Rhino.UI.Internal.FileDialogs.SaveFileDialog;
 
 [CommandStyle(Style.ScriptRunner)]
 public sealed class OptionsExportCommand : Command

@@ -82,10 +82,10 @@ namespace Commands.Commands
         this.DataContext = this.ViewModel;
       }
 
-      CheckBox NewCheckBox(string text, bool bindEnabled, IndirectBinding<bool?> checkedBinding)
+      CheckBox NewCheckBox(string text, bool bindEnabled, DirectBinding<bool?> checkedBinding)
       {
         var checkbox = new CheckBox() { Text = text };
-        checkbox.BindDataContext(c => c.Checked, checkedBinding);
+        checkbox.CheckedBinding.Bind(checkedBinding);
         // The factory reset checkbox passes false here, so it stays enabled while the options it
         // includes are disabled.
         if (bindEnabled)

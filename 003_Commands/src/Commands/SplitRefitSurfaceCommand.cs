@@ -2,6 +2,7 @@ using Rhino;
 using Rhino.Commands;
 using Rhino.DocObjects;
 using Rhino.Geometry;
+using Rhino.Display;
 namespace Commands.Commands
 {
   /// <summary>

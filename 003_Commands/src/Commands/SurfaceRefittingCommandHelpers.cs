@@ -311,9 +311,9 @@ namespace Commands.Commands
 
           if (dlgRequested)
           {
-            // Ok refits with the current settings without leaving the loop. Confirming is done
+            // Measure refits with the current settings without leaving the loop. Confirming is done
             // with Enter or the dialog's accept.
-            if (dlgRequest.Control == FitControl.Ok)
+            if (dlgRequest.Control == FitControl.Measure)
             {
               FitTrim(doc, brepFace, brepEdge, isTransposed, blending_degree, ts, bSections, surfaceConduit, ref maxDev, ref srfDev);
               doc.Views.Redraw();
@@ -472,9 +472,9 @@ namespace Commands.Commands
               bool dlgUndo = rc == Rhino.Input.GetResult.Undo;
               if (dlgRequested)
               {
-                // Ok refits and stays in knot editing. Turning EditKnots off in the dialog leaves
+                // Measure refits and stays in knot editing. Turning EditKnots off in the dialog leaves
                 // knot editing.
-                if (dlgRequest.Control == FitControl.Ok) { FitTrim(doc, brepFace, brepEdge, isTransposed, blending_degree, ts, bSections, surfaceConduit, ref maxDev, ref srfDev); doc.Views.Redraw(); continue; }
+                if (dlgRequest.Control == FitControl.Measure) { FitTrim(doc, brepFace, brepEdge, isTransposed, blending_degree, ts, bSections, surfaceConduit, ref maxDev, ref srfDev); doc.Views.Redraw(); continue; }
                 if (dlgRequest.Control == FitControl.EditKnots && !dlgRequest.Toggle) { break; }
                 dlgUndo = dlgRequest.Control == FitControl.Undo;
                 i = dlgRequest.Control == FitControl.CreateBeziers ? RequestedOption(occDividerOptIndex1, occDividerOpt, dlgRequest.Toggle) : dlgRequest.Control == FitControl.DeleteInput ? RequestedOption(occDivideInputOptIndex1, occDivideInputOpt, dlgRequest.Toggle) : dlgRequest.Control == FitControl.ShowGrips ? RequestedOption(occShowGripsOptIndex1, occShowGripsOpt, dlgRequest.Toggle) : dlgRequest.Control == FitControl.Midpoints ? RequestedOption(occMidpointsOptIndex, occMidpointsOpt, dlgRequest.Toggle) : dlgRequest.Control == FitControl.AddKnots ? occAutomaticOptIndex : -1;
@@ -2057,8 +2057,8 @@ namespace Commands.Commands
           int i = rc == Rhino.Input.GetResult.Option ? go_opt.Option().Index : -1;
           if (dlgRequested)
           {
-            // Ok refits with the current settings and keeps the option loop running.
-            if (dlgRequest.Control == FitControl.Ok) { SplitRefitSrf(doc, faceAsBrep, curve, projDir, isTransposed, blending_degree, ts, bBezier, bMeetCurve, surfaceConduit, out prevMaxDev, out trimCurve, out splitCurve, out srfLower, out srfUpper, out crvs, ref maxDev, false, out brepResultLower, out brepResultUpper, ref srfDev, out lowerDev, out upperDev, analysis.FacePointCount); doc.Views.Redraw(); continue; }
+            // Measure refits with the current settings and keeps the option loop running.
+            if (dlgRequest.Control == FitControl.Measure) { SplitRefitSrf(doc, faceAsBrep, curve, projDir, isTransposed, blending_degree, ts, bBezier, bMeetCurve, surfaceConduit, out prevMaxDev, out trimCurve, out splitCurve, out srfLower, out srfUpper, out crvs, ref maxDev, false, out brepResultLower, out brepResultUpper, ref srfDev, out lowerDev, out upperDev, analysis.FacePointCount); doc.Views.Redraw(); continue; }
             i = dlgRequest.Control == FitControl.Degree ? (dlgRequest.Integer != blending_degree ? RequestedOption(occDegreeOptIndex, occDegreeOpt, dlgRequest.Integer) : -1) : dlgRequest.Control == FitControl.CreateBeziers ? RequestedOption(occBezierOptionIndex, occBezierOpt, dlgRequest.Toggle) : dlgRequest.Control == FitControl.MeetCurve ? RequestedOption(occMeetOptIndex, occMeetOpt, dlgRequest.Toggle) : dlgRequest.Control == FitControl.PullFit ? (dlgRequest.Toggle != bUsePullFit ? occProjectPullIndex : -1) : dlgRequest.Control == FitControl.DeleteInput ? RequestedOption(occDivideInputOptIndex, occDivideInputOpt, dlgRequest.Toggle) : dlgRequest.Control == FitControl.ShowGrips ? RequestedOption(occShowGripsOptIndex, occShowGripsOpt, dlgRequest.Toggle) : dlgRequest.Control == FitControl.EditKnots && dlgRequest.Toggle ? occMinimizeKnotsOptIndex : -1;
             if (i < 0) continue;
           }
@@ -2241,7 +2241,7 @@ namespace Commands.Commands
               bool dlgUndo = rc == Rhino.Input.GetResult.Undo;
               if (dlgRequested)
               {
-                if (dlgRequest.Control == FitControl.Ok) { SplitRefitSrf(doc, faceAsBrep, curve, projDir, isTransposed, blending_degree, ts, bBezier, bMeetCurve, surfaceConduit, out prevMaxDev, out trimCurve, out splitCurve, out srfLower, out srfUpper, out crvs, ref maxDev, false, out brepResultLower, out brepResultUpper, ref srfDev, out lowerDev, out upperDev, analysis.FacePointCount); doc.Views.Redraw(); continue; }
+                if (dlgRequest.Control == FitControl.Measure) { SplitRefitSrf(doc, faceAsBrep, curve, projDir, isTransposed, blending_degree, ts, bBezier, bMeetCurve, surfaceConduit, out prevMaxDev, out trimCurve, out splitCurve, out srfLower, out srfUpper, out crvs, ref maxDev, false, out brepResultLower, out brepResultUpper, ref srfDev, out lowerDev, out upperDev, analysis.FacePointCount); doc.Views.Redraw(); continue; }
                 if (dlgRequest.Control == FitControl.EditKnots && !dlgRequest.Toggle) { break; }
                 dlgUndo = dlgRequest.Control == FitControl.Undo;
                 i = dlgRequest.Control == FitControl.CreateBeziers ? RequestedOption(occBezierOptionIndex1, occBezierOpt, dlgRequest.Toggle) : dlgRequest.Control == FitControl.MeetCurve ? RequestedOption(occMeetOptIndex1, occMeetOpt, dlgRequest.Toggle) : dlgRequest.Control == FitControl.PullFit ? (dlgRequest.Toggle != bUsePullFit ? occProjectPullIndex1 : -1) : dlgRequest.Control == FitControl.DeleteInput ? RequestedOption(occDivideInputOptIndex1, occDivideInputOpt, dlgRequest.Toggle) : dlgRequest.Control == FitControl.ShowGrips ? RequestedOption(occShowGripsOptIndex1, occShowGripsOpt, dlgRequest.Toggle) : dlgRequest.Control == FitControl.Midpoints ? RequestedOption(occMidpointsOptIndex, occMidpointsOpt, dlgRequest.Toggle) : dlgRequest.Control == FitControl.AddKnots ? occAutomaticOptIndex : -1;
@@ -3204,6 +3204,98 @@ namespace Commands.Commands
       nDegree = blending_degree;
       return Rhino.Commands.Result.Success;
     }
+    #endregion
+
+    #region test command picks
+
+    /// <summary>
+    /// Picks a trimmed surface edge for the test refit, with the number of knots to insert in each
+    /// span and the extension (a further knot, 0 to 1) as options.
+    /// </summary>
+    internal static Result PickFitTrimEdgeStuff(out BrepEdge brepEdge, ref int insertKnots, ref double extendLength)
+    {
+      brepEdge = null;
+      var knotsOpt = new Rhino.Input.Custom.OptionInteger(insertKnots, 0, 100);
+      var extendOpt = new Rhino.Input.Custom.OptionDouble(extendLength);
+      while (true)
+      {
+        var get_edge = new GetObject();
+        get_edge.SubObjectSelect = true;
+        get_edge.SetCommandPrompt("Select a trimmed surface edge");
+        get_edge.GeometryFilter = ObjectType.EdgeFilter;
+        get_edge.GeometryAttributeFilter = Rhino.Input.Custom.GeometryAttributeFilter.TrimmingBoundaryEdge;
+        get_edge.AddOptionInteger("InsertKnots", ref knotsOpt);
+        get_edge.AddOptionDouble("ExtendLength", ref extendOpt);
+        var rc = get_edge.Get();
+        insertKnots = knotsOpt.CurrentValue;
+        extendLength = extendOpt.CurrentValue;
+        if (rc == GetResult.Option)
+          continue;
+        if (rc != GetResult.Object || get_edge.ObjectCount != 1)
+          return Result.Cancel;
+        brepEdge = get_edge.Object(0).Edge();
+        return brepEdge != null ? Result.Success : Result.Failure;
+      }
+    }
+
+    /// <summary>
+    /// Picks a curve and a surface for the test curve fit, with the knots to insert in each span, the
+    /// extension and whether to extend as options; the projection follows the active construction
+    /// plane's normal.
+    /// </summary>
+    internal static Result PickFitCurveStuff(RhinoDoc doc, out Brep brep, out Curve curve, out Vector3d direction,
+      ref int insertKnots, ref double extendLength, ref bool bExtend, ref bool unused1, ref bool unused2)
+    {
+      brep = null;
+      curve = null;
+      direction = doc.Views.ActiveView.ActiveViewport.ConstructionPlane().Normal;
+      var knotsOpt = new Rhino.Input.Custom.OptionInteger(insertKnots, 0, 100);
+      var extendOpt = new Rhino.Input.Custom.OptionDouble(extendLength);
+      var bExtendOpt = new Rhino.Input.Custom.OptionToggle(bExtend, "No", "Yes");
+      foreach (var filter in new[] { ObjectType.Curve, ObjectType.Surface })
+      {
+        while (true)
+        {
+          var go = new GetObject();
+          go.SubObjectSelect = true;
+          go.SetCommandPrompt(filter == ObjectType.Curve ? "Select a curve" : "Select a surface");
+          go.GeometryFilter = filter;
+          go.AddOptionInteger("InsertKnots", ref knotsOpt);
+          go.AddOptionDouble("ExtendLength", ref extendOpt);
+          go.AddOptionToggle("Extend", ref bExtendOpt);
+          var rc = go.Get();
+          insertKnots = knotsOpt.CurrentValue;
+          extendLength = extendOpt.CurrentValue;
+          bExtend = bExtendOpt.CurrentValue;
+          if (rc == GetResult.Option)
+            continue;
+          if (rc != GetResult.Object || go.ObjectCount != 1)
+            return Result.Cancel;
+          if (filter == ObjectType.Curve)
+            curve = go.Object(0).Curve();
+          else
+            brep = go.Object(0).Face()?.DuplicateFace(false);
+          break;
+        }
+      }
+      return curve != null && brep != null ? Result.Success : Result.Failure;
+    }
+
+    /// <summary>True when the edge runs across its face's surface in U, false in V (or not at all).</summary>
+    internal static bool getEdgeUorVFlow(BrepEdge brepEdge, BrepFace brepFace)
+    {
+      int flowDirection = UnsafeNativeMethods.RHC_RhinoRefitTrimFlowDirection(Interop.NativeGeometryConstPointer(brepFace), Interop.NativeGeometryConstPointer(brepEdge), RhinoDoc.ActiveDoc.ModelAbsoluteTolerance);
+      return 0 == flowDirection;
+    }
+
+    /// <summary>True when the curve, projected along the direction, runs across the surface in U; false in V (or not at all).</summary>
+    internal static bool getCurveUorVFlow(Curve curve, Surface surface, double tol, Vector3d direction)
+    {
+      bool isTransposed = false, bForceProceed = false;
+      return UnsafeNativeMethods.RHC_RhIsRefitTrimValid(Interop.NativeGeometryConstPointer(surface), Interop.NativeGeometryConstPointer(curve), direction, tol, false,
+        Point3d.Origin, IntPtr.Zero, IntPtr.Zero, ref isTransposed, ref bForceProceed) && !isTransposed;
+    }
+
     #endregion
 
   }

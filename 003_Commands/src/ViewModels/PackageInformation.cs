@@ -205,6 +205,7 @@ namespace Commands.ViewModels
                 Reset();
                 RaisePropertyChanged(nameof(Version));
                 RaisePropertyChanged(nameof(UpdateAvailable));
+                RaisePropertyChanged(nameof(VersionUpdateColor));
                 RaisePropertyChanged(nameof(VersionUpdate));
                 RaisePropertyChanged(nameof(IconUpdate));
                 RaisePropertyChanged(nameof(IconInstalled));
@@ -257,9 +258,48 @@ namespace Commands.ViewModels
                 if (_selected_version != value)
                 {
                     SetProperty(value, ref _selected_version, nameof(SelectedVersion));
+                    RaisePropertyChanged(nameof(DropDownIndex));
+                    RaisePropertyChanged(nameof(Url));
+                    RaisePropertyChanged(nameof(Authors));
+                    RaisePropertyChanged(nameof(UpdatedAt));
                 }
             }
         }
+
+        /// <summary>
+        /// The numbers of the versions the filter shows, newest first (the side panels' version drop-down).
+        /// </summary>
+        public System.Collections.Generic.List<string> Versions => VersionsFilterCollection.Select(v => v.Number).ToList();
+
+        /// <summary>
+        /// The place of the selected version in <see cref="Versions"/>; setting it selects the version there.
+        /// </summary>
+        public int DropDownIndex
+        {
+            get { return SelectedVersion == null ? -1 : Versions.IndexOf(SelectedVersion.Number); }
+            set
+            {
+                if (value >= 0 && value < VersionsFilterCollection.Count)
+                    SelectedVersion = VersionsFilterCollection[value];
+            }
+        }
+
+        /// <summary>
+        /// The selected version's home page.
+        /// </summary>
+        public string Url => SelectedVersion?.HomepageUrl;
+
+        public string Authors => SelectedVersion?.Authors;
+
+        /// <summary>
+        /// When the selected version was published (or installed), as a date.
+        /// </summary>
+        public string UpdatedAt => SelectedVersion?.CreatedAt.ToShortDateString();
+
+        /// <summary>
+        /// The installed version is shown in the highlight colour while an update is available.
+        /// </summary>
+        public Eto.Drawing.Color VersionUpdateColor => UpdateAvailable ? Eto.Drawing.SystemColors.Highlight : Eto.Drawing.SystemColors.ControlText;
 
         public bool IncludePrereleases
         {
@@ -271,6 +311,7 @@ namespace Commands.ViewModels
                 Reset();
                 RaisePropertyChanged(nameof(Version));
                 RaisePropertyChanged(nameof(UpdateAvailable));
+                RaisePropertyChanged(nameof(VersionUpdateColor));
                 RaisePropertyChanged(nameof(VersionUpdate));
                 RaisePropertyChanged(nameof(IconUpdate));
             }
@@ -363,6 +404,7 @@ namespace Commands.ViewModels
         internal void Reset()
         {
             VersionsFilterCollection.Refresh();
+            RaisePropertyChanged(nameof(Versions));
             // With an empty filtered list this sets null, and SelectedVersion then returns
             // _latest.
             SelectedVersion = VersionsFilterCollection.FirstOrDefault();

@@ -86,6 +86,8 @@ namespace Commands.ViewModels
     }
     public YakClient TheOneYakClient => _yak;
     public string Sources => ApplicationSettings.PackageManagerSettings.Sources;
+    /// <summary>The sources a client of the side panels installs from: the configured ones.</summary>
+    public string Source => Sources;
     public bool StrictVersion => Commands.PackageManager.StrictVersion;
 
     private static void Yak_PackageInstalled(object sender, PackageInstalledEventArgs e)

@@ -783,6 +783,26 @@ Namespace Grasshopper.Kernel
     Private m_objCache As SortedDictionary(Of Guid, IGH_DocumentObject)
     Dim m_attributeTable As List(Of IGH_Attributes)
 
+    ''' <summary>
+    ''' Moves the object in the drawing order, where later objects are drawn on top: to the front or
+    ''' the back, or one step forwards or backwards.
+    ''' </summary>
+    Public Sub ArrangeObject(ByVal obj As IGH_DocumentObject, ByVal arrange As GH_Arrange)
+      Dim index As Integer = m_objects.IndexOf(obj)
+      If index < 0 Then Return
+      Dim target As Integer = index
+      Select Case arrange
+        Case GH_Arrange.MoveToFront : target = m_objects.Count - 1
+        Case GH_Arrange.MoveForwards : target = Math.Min(index + 1, m_objects.Count - 1)
+        Case GH_Arrange.MoveToBack : target = 0
+        Case GH_Arrange.MoveBackwards : target = Math.Max(index - 1, 0)
+      End Select
+      If target = index Then Return
+      m_objects.RemoveAt(index)
+      m_objects.Insert(target, obj)
+      DestroyObjectTable()
+    End Sub
+
     Private Sub RegisterObjectEvents(obj As IGH_DocumentObject)
       ' Unregister first, so registering the same object twice does not attach duplicate handlers.
       UnregisterObjectEvents(obj)

@@ -130,7 +130,7 @@ namespace IOComponents.ContentViewers
       // Bringing the owner to the front keeps the interactive tile above overlapping objects while
       // it is selected.
       if (selected)
-        Owner.OnPingDocument()?.ArrangeObject(Owner, GH_Arrange.BringToFront);
+        Owner.OnPingDocument()?.ArrangeObject(Owner, GH_Arrange.MoveToFront);
 
       base.OnSelected(selected);
     }

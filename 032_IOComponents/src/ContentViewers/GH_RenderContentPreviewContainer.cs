@@ -11,7 +11,7 @@ using Rhino;
 using Rhino.Commands;
 using Rhino.Geometry;
 using Rhino.Render;
-using Rhino.Render.Utilities;
+using static Rhino.Render.Utilities;
 
 namespace IOComponents.ContentViewers
 {
@@ -47,7 +47,7 @@ namespace IOComponents.ContentViewers
       {
         case ModelRenderMaterial render_material:
           _Message = render_material.Path;
-          m_render_content = render_material.ToRenderMaterial(Instances.ActiveRhinoDoc);
+          m_render_content = render_material.ToRenderMaterial();
           PreviewAppearance = new PreviewAppearance(m_render_content.CppPointer);
           PreviewAppearance.SetRotationX(rotation.X);
           PreviewAppearance.SetRotationY(rotation.Y);

@@ -16,10 +16,7 @@ using Grasshopper;
 using Grasshopper.GUI;
 using Grasshopper.GUI.Canvas;
 using Grasshopper.GUI.Canvas.Interaction;
-using Grasshopper.GUI.Canvas.Persistence;
 using Grasshopper.GUI.RemotePanel;
-using Grasshopper.GUI.RenderingModes;
-using Grasshopper.GUI.SettingsPanel;
 using Grasshopper.Kernel;
 using Grasshopper.Kernel.Attributes;
 using Grasshopper.Kernel.Expressions;
@@ -299,7 +296,7 @@ namespace IOComponents.ContentViewers
                     }
                 }
 
-                using (var pen = new Pen(RhinoColour(ApplicationSettings.PaintColor.NormalBorder), 2f))
+                using (var pen = new Pen(RhinoColour(Rhino.ApplicationSettings.PaintColor.NormalBorder), 2f))
                     graphics.DrawRectangle(pen, ClientBounds);
             }
         }
@@ -578,7 +575,7 @@ namespace IOComponents.ContentViewers
                     {
                         GH_Colour color = null;
                         var variant = GH_Convert.ParseExpression(gh_string.Value, false);
-                        if (variant != null && variant.Type != GH_VariantType.invalid)
+                        if (variant != null && variant.Type != GH_VariantType.unknown)
                         {
                             goo = variant.ToGoo();
                         }

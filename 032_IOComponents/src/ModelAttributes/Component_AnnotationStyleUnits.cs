@@ -436,7 +436,7 @@ namespace IOComponents.ModelAttributes
             // The settings input is optional. If it is absent, attributesValue is null and a fresh
             // settings object is built below. The method returns early only when TryGetData
             // reports failure, so a failed read stops the solve before any override is applied.
-            if (!TryGetData(DA, inputs[inIndex++].Param.Name, out GH_AnnotationUnitsSettings.Attributes? attributesValue))
+            if (!TryGetData(DA, inputs[inIndex++].Param.Name, out AnnotationUnitsSettings? attributesValue))
                 return;
 
             // These reads must stay in the same order as the inputs array, because inIndex walks
@@ -468,30 +468,30 @@ namespace IOComponents.ModelAttributes
             // Without incoming settings, a new default object is used, so every unset override
             // falls back to that object's own defaults. The null-coalescing assignments that
             // follow give each supplied value priority over the existing one.
-            var current = attributesValue ?? new GH_AnnotationUnitsSettings.Attributes();
+            var current = attributesValue?.ToAttributes() ?? new AnnotationUnitsSettings.Attributes();
             current.LengthFactor = lengthFactorValue ?? current.LengthFactor;
-            current.LinearResolution = linearResolutionValue ?? current.LinearResolution;
-            current.Roundoff = roundoffValue ?? current.Roundoff;
+            current.LengthResolution = linearResolutionValue ?? current.LengthResolution;
+            current.LengthRoundoff = roundoffValue ?? current.LengthRoundoff;
             current.AngleResolution = angleResolutionValue ?? current.AngleResolution;
-            current.AngularRoundoff = angleRoundoffValue ?? current.AngularRoundoff;
+            current.AngleRoundoff = angleRoundoffValue ?? current.AngleRoundoff;
 
             // Enum overrides are assigned before validation, so an undefined code from the input
             // is stored first and then rejected by the checks below.
             current.LengthDisplay = lengthUnitsFormatValue ?? current.LengthDisplay;
             current.StackFractionFormat = fractionFormatValue ?? current.StackFractionFormat;
             current.AngleFormat = angularUnitsFormatValue ?? current.AngleFormat;
-            current.ZeroSuppression = zeroSuppressionValue ?? current.ZeroSuppression;
+            current.LengthZeroSuppression = zeroSuppressionValue ?? current.LengthZeroSuppression;
             current.AngleZeroSuppression = angleZeroSuppressionValue ?? current.AngleZeroSuppression;
 
             // A null or empty prefix counts as "no input" and keeps the current prefix. As a
             // result, this input cannot clear an existing prefix to an empty string.
-            if (string.IsNullOrEmpty(prefixValue)) current.Prefix = current.Prefix;
-            else current.Prefix = prefixValue;
+            if (string.IsNullOrEmpty(prefixValue)) current.LengthPrefix = current.LengthPrefix;
+            else current.LengthPrefix = prefixValue;
 
             // Same rule as the prefix: a null or empty suffix keeps the current suffix, so a
             // suffix cannot be cleared through this input.
-            if (string.IsNullOrEmpty(suffixValue)) current.Suffix = current.Suffix;
-            else current.Suffix = suffixValue;
+            if (string.IsNullOrEmpty(suffixValue)) current.LengthSuffix = current.LengthSuffix;
+            else current.LengthSuffix = suffixValue;
 
             // The input is a percentage but the stored scale is a fraction. For example 70 becomes
             // 0.7 and 100 becomes 1.0. A negative input has already been clamped to 0 above, so it
@@ -523,9 +523,9 @@ namespace IOComponents.ModelAttributes
                 return;
             }
 
-            if (current.ZeroSuppression != null && !Enum.IsDefined(typeof(Rhino.DocObjects.DimensionStyle.ZeroSuppression), current.ZeroSuppression))
+            if (current.LengthZeroSuppression != null && !Enum.IsDefined(typeof(Rhino.DocObjects.DimensionStyle.ZeroSuppression), current.LengthZeroSuppression))
             {
-                AddRuntimeMessage(GH_RuntimeMessageLevel.Error, String.Format("'{0}' is not a valid zero suppression value", (int)current.ZeroSuppression));
+                AddRuntimeMessage(GH_RuntimeMessageLevel.Error, String.Format("'{0}' is not a valid zero suppression value", (int)current.LengthZeroSuppression));
                 return;
             }
 
@@ -540,26 +540,26 @@ namespace IOComponents.ModelAttributes
             int outIndex = 0;
             // The first output is the merged settings as goo, so a downstream node can chain
             // further overrides onto this result.
-            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.ToGoo());
+            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.ToModelData());
             // Enum-valued properties are cast to int so the Param_Integer outputs carry the
             // numeric code shown in their descriptions. A null property is sent as a null int
             // rather than a code.
             TrySetData(DA, outputs[outIndex++].Param.Name, () => current.LengthDisplay == null ? (int?)null : (int)(Rhino.DocObjects.DimensionStyle.LengthDisplay)current.LengthDisplay);
             TrySetData(DA, outputs[outIndex++].Param.Name, () => current.LengthFactor);
-            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.LinearResolution);
-            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.Roundoff);
-            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.Prefix);
-            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.Suffix);
+            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.LengthResolution);
+            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.LengthRoundoff);
+            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.LengthPrefix);
+            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.LengthSuffix);
             // Same conversion as the length format: the zero suppression enum goes out as its
             // integer code, or as null when unset.
-            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.ZeroSuppression == null ? (int?)null : (int?)(Rhino.DocObjects.DimensionStyle.ZeroSuppression)current.ZeroSuppression);
+            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.LengthZeroSuppression == null ? (int?)null : (int?)(Rhino.DocObjects.DimensionStyle.ZeroSuppression)current.LengthZeroSuppression);
             TrySetData(DA, outputs[outIndex++].Param.Name, () => current.StackFractionFormat == null ? (int?)null : (int?)(Rhino.DocObjects.DimensionStyle.StackDisplayFormat)current.StackFractionFormat);
             // The stored fraction is output as is, not converted back to a percentage. An input of
             // 70 therefore comes out as 0.7.
             TrySetData(DA, outputs[outIndex++].Param.Name, () => current.StackHeightScale);
             TrySetData(DA, outputs[outIndex++].Param.Name, () => current.AngleFormat == null ? (int?)null : (int?)(Rhino.DocObjects.DimensionStyle.AngleDisplayFormat)current.AngleFormat);
             TrySetData(DA, outputs[outIndex++].Param.Name, () => current.AngleResolution);
-            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.AngularRoundoff);
+            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.AngleRoundoff);
             TrySetData(DA, outputs[outIndex++].Param.Name, () => current.AngleZeroSuppression == null ? (int?)null : (int?)(Rhino.DocObjects.DimensionStyle.ZeroSuppression)current.AngleZeroSuppression);
         }
     }

@@ -18,7 +18,7 @@ namespace IOComponents.ModelAttributes
         {
             new ParamDefinition
             (
-                new Param_ModelDimensionStyle{Name ="Annotation Style", NickName = "As", Description = "The Rhino model annotation style.", Optional = true},
+                new Param_ModelAnnotationStyle{Name ="Annotation Style", NickName = "As", Description = "The Rhino model annotation style.", Optional = true},
                 ParamRelevance.Binding
             ),
             new ParamDefinition
@@ -67,7 +67,7 @@ namespace IOComponents.ModelAttributes
         {
             new ParamDefinition
             (
-                new Param_ModelDimensionStyle{Name="Annotation Style", NickName = "As", Description = "The Rhino model annotation style."},
+                new Param_ModelAnnotationStyle{Name="Annotation Style", NickName = "As", Description = "The Rhino model annotation style."},
                 ParamRelevance.Binding
                 ),
             new ParamDefinition
@@ -143,15 +143,15 @@ namespace IOComponents.ModelAttributes
             int e = 0;
             // TryGetData returning false stops the solve here; the later inputs are read without
             // that check, so a failed read of any of them only leaves that value unset.
-            if (!TryGetData(DA, inputs[e++].Param.Name, out GH_ModelDimensionStyle As)) return;
+            if (!TryGetData(DA, inputs[e++].Param.Name, out ModelAnnotationStyle As)) return;
             if (!TryGetData(DA, inputs[e++].Param.Name, out string iName)) return;
             TryGetData(DA, inputs[e++].Param.Name, out double? iScale);
-            TryGetData(DA, inputs[e++].Param.Name, out GH_AnnotationTextSettings iTextSettings);
-            TryGetData(DA, inputs[e++].Param.Name, out GH_AnnotationDimensionSettings iDimensionSettings);
-            TryGetData(DA, inputs[e++].Param.Name, out GH_AnnotationArrowSettings iArrowSettings);
-            TryGetData(DA, inputs[e++].Param.Name, out GH_AnnotationUnitsSettings iUnitsSettings);
-            TryGetData(DA, inputs[e++].Param.Name, out GH_AnnotationLeaderSettings iLeaderSettings);
-            TryGetData(DA, inputs[e++].Param.Name, out GH_AnnotationToleranceSettings iToleranceSettings);
+            TryGetData(DA, inputs[e++].Param.Name, out AnnotationTextSettings iTextSettings);
+            TryGetData(DA, inputs[e++].Param.Name, out AnnotationDimensionSettings iDimensionSettings);
+            TryGetData(DA, inputs[e++].Param.Name, out AnnotationArrowSettings iArrowSettings);
+            TryGetData(DA, inputs[e++].Param.Name, out AnnotationUnitsSettings iUnitsSettings);
+            TryGetData(DA, inputs[e++].Param.Name, out AnnotationLeaderSettings iLeaderSettings);
+            TryGetData(DA, inputs[e++].Param.Name, out AnnotationToleranceSettings iToleranceSettings);
 
             // A style counts as valid only if one was passed in or a name was given; without
             // either, the built style is not emitted, though its settings still are.
@@ -173,7 +173,7 @@ namespace IOComponents.ModelAttributes
                 }
                 // Editing starts from the incoming style's attributes; with no style, it starts
                 // from default attributes, so the unset settings keep their defaults.
-                var attributes = As?.ToAttributes() ?? new GH_ModelDimensionStyle.Attributes();
+                var attributes = As?.ToAttributes() ?? new ModelAnnotationStyle.Attributes();
 
                 // Each null input is skipped, so only the inputs that were given override the base
                 // attributes.
@@ -188,7 +188,7 @@ namespace IOComponents.ModelAttributes
 
                 // The incoming style is replaced by the rebuilt one, so the outputs below report
                 // the edited values rather than the originals.
-                As = attributes.ToGoo() as GH_ModelDimensionStyle;
+                As = attributes.ToModelData() as ModelAnnotationStyle;
             }
 
             // Outputs are written by position in the same order as the outputs array, so the two

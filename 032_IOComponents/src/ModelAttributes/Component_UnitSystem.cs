@@ -109,6 +109,14 @@ namespace IOComponents.ModelAttributes
             // When no unit system arrives, attributes are built from meters so a name or factor
             // can still be applied.
             var attr = unitSystem is null ? ModelUnitSystem.Value.Meters : (ModelUnitSystem.Value)unitSystem;
+            // The name is overwritten whenever a name or a factor is given, so supplying only a
+            // factor sets the name to null.
+            if (name is null && factor is not null)
+            {
+                attr = attr.ActiveSpace != Rhino.DocObjects.ActiveSpace.None
+                    ? new ModelUnitSystem.Value(attr.ActiveSpace)
+                    : new ModelUnitSystem.Value(attr.BaseSystem, null, attr.Factor);
+            }
             // A given name replaces the existing one; a given factor multiplies the existing one
             // rather than replacing it, e.g. a factor of 2 on a base factor of 0.5 gives 1.0. A
             // NaN (or zero) factor also unsets the base system, since the scaled factor no longer

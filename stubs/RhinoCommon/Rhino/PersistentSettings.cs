@@ -54,6 +54,14 @@ namespace Rhino
     /// <summary>The values by key, to read or remove directly.</summary>
     public IDictionary<string, object> Settings => m_values;
     public bool ContainsKey(string key) { return m_values.ContainsKey(key); }
+    /// <summary>The type of the value kept under the key; false when none is kept.</summary>
+    public bool TryGetSettingType(string key, out Type type)
+    {
+      type = m_values.TryGetValue(key, out var v) && v != null ? v.GetType() : null;
+      return type != null;
+    }
+    /// <summary>The settings service of the platform's own settings store, read and written by section.</summary>
+    public static PersistentSettingsService Service { get; } = new PersistentSettingsService();
     public void DeleteItem(string key) { m_values.Remove(key); }
     public void ClearChangedFlag() { }
 
@@ -90,6 +98,12 @@ namespace Rhino
     {
       int v = Get(key, defaultValue);
       return v < lowerBound || v > upperBound ? defaultValue : v;
+    }
+    /// <summary>The stored value, or the default when it lies beyond the bound (below it when the bound is the lower one).</summary>
+    public int GetInteger(string key, int defaultValue, int bound, bool boundIsLower)
+    {
+      int v = Get(key, defaultValue);
+      return (boundIsLower ? v < bound : v > bound) ? defaultValue : v;
     }
     public bool TryGetInteger(string key, out int value) { return TryGet(key, out value); }
     public void SetInteger(string key, int value) { m_values[key] = value; }

@@ -39,6 +39,14 @@ namespace Rhino
     public static RhinoDoc CreateHeadless(string file3dmTemplatePath) { return new RhinoDoc(true); }
     /// <summary>Reading model files is not modelled here (plain failure: null).</summary>
     public static RhinoDoc OpenHeadless(string file3dmPath) { return null; }
+    /// <summary>A new headless document holding what the file import reads with the options; null when nothing reads the file.</summary>
+    public static RhinoDoc OpenHeadless(string filePath, Collections.ArchivableDictionary options)
+    {
+      var doc = new RhinoDoc(true);
+      if (doc.Import(filePath, options)) return doc;
+      doc.Dispose();
+      return null;
+    }
     public static RhinoDoc FromRuntimeSerialNumber(uint serialNumber) { return s_docs.Find(d => d.RuntimeSerialNumber == serialNumber); }
     public uint RuntimeSerialNumber { get; }
     public DocObjects.Tables.ObjectTable Objects { get; }
@@ -84,6 +92,9 @@ namespace Rhino
     /// <summary>Attributes for a new object: the current layer.</summary>
     public DocObjects.ObjectAttributes CreateDefaultAttributes() { return new DocObjects.ObjectAttributes { LayerIndex = Layers.CurrentLayerIndex }; }
     public bool Modified { get; set; }
+    /// <summary>The layouts a headless document keeps (it has no views to show them): each page's view, width and height,
+    /// written with the document.</summary>
+    internal readonly System.Collections.Generic.List<System.Tuple<DocObjects.ViewInfo, double, double>> HeadlessLayouts = new System.Collections.Generic.List<System.Tuple<DocObjects.ViewInfo, double, double>>();
     /// <summary>A headless document is shown in no window, so it has no views.</summary>
     public bool IsHeadless { get; }
 
@@ -92,9 +103,26 @@ namespace Rhino
     public bool WriteFile(string path, FileIO.FileWriteOptions options)
     {
       BeginSaveDocument?.Invoke(this, new DocumentSaveEventArgs(this, path, options != null && options.WriteSelectedObjectsOnly));
-      var rc = PlugIns.FileExportPlugIn.WriteDocument(this, path, options);
+      // A model file (.3dm) that no export plug-in offers is written by the stand-in's own model-file writer.
+      var rc = string.Equals(System.IO.Path.GetExtension(path ?? string.Empty), ".3dm", System.StringComparison.OrdinalIgnoreCase) && !PlugIns.FileExportPlugIn.OffersExtension(".3dm")
+        ? FileIO.File3dm.FromDocument(this).Write(path, null)
+        : PlugIns.FileExportPlugIn.WriteDocument(this, path, options);
       EndSaveDocument?.Invoke(this, new DocumentSaveEventArgs(this, path, options != null && options.WriteSelectedObjectsOnly));
       return rc;
+    }
+    DocObjects.Tables.PageViewGroupTable m_page_view_groups;
+    /// <summary>The groups of the document's layouts.</summary>
+    public DocObjects.Tables.PageViewGroupTable PageViewGroups => m_page_view_groups ?? (m_page_view_groups = new DocObjects.Tables.PageViewGroupTable(this));
+    /// <summary>Raised when a layout group is added, changed, deleted or the groups are sorted.</summary>
+    public static event System.EventHandler<DocObjects.Tables.PageViewGroupTableEventArgs> PageViewGroupTableEvent;
+    internal static void RaisePageViewGroupTableEvent(DocObjects.Tables.PageViewGroupTableEventArgs e) { PageViewGroupTableEvent?.Invoke(e.Document, e); }
+    /// <summary>The custom undo steps added to the open undo record, with their handlers (the stand-in runs no undo).</summary>
+    internal readonly System.Collections.Generic.List<System.Tuple<string, System.EventHandler<Commands.CustomUndoEventArgs>>> CustomUndoEvents = new System.Collections.Generic.List<System.Tuple<string, System.EventHandler<Commands.CustomUndoEventArgs>>>();
+    public bool AddCustomUndoEvent(string actionDescription, System.EventHandler<Commands.CustomUndoEventArgs> undoHandler)
+    {
+      if (undoHandler == null || !UndoRecordingEnabled) return false;
+      CustomUndoEvents.Add(System.Tuple.Create(actionDescription, undoHandler));
+      return true;
     }
     public static event System.EventHandler<DocumentSaveEventArgs> BeginSaveDocument;
     public static event System.EventHandler<DocumentSaveEventArgs> EndSaveDocument;
@@ -108,7 +136,26 @@ namespace Rhino
       RhinoApp.WriteLine("No export plug-in writes {0} files.", extension);
       return false;
     }
-    /// <summary>Writes the model as a model file: through the export plug-in that offers the extension (this stand-in has no writer of its own for the format).</summary>
+    /// <summary>Adds what the file holds to the document, read with the default options.</summary>
+    public bool Import(string filePath) { return Import(filePath, null); }
+    /// <summary>Adds what the file holds to the document, read with the import's options: STL through the stand-in's own reader.</summary>
+    public bool Import(string filePath, Collections.ArchivableDictionary options)
+    {
+      var extension = System.IO.Path.GetExtension(filePath ?? string.Empty);
+      if (!string.Equals(extension, ".stl", System.StringComparison.OrdinalIgnoreCase))
+      {
+        RhinoApp.WriteLine("No import plug-in reads {0} files.", extension);
+        return false;
+      }
+      bool Option(string key, bool byDefault) { return options != null && options.TryGetValue(key, out var v) && v is bool b ? b : byDefault; }
+      var meshes = FileIO.StlReader.Read(filePath, Option("Weld", true), Option("SplitDisjointMeshes", false));
+      if (meshes == null) return false;
+      var attributes = CreateDefaultAttributes();
+      if (Option("UseFileNameAsObjectName", false)) attributes.Name = System.IO.Path.GetFileNameWithoutExtension(filePath);
+      foreach (var mesh in meshes) Objects.AddMesh(mesh, attributes);
+      return true;
+    }
+    /// <summary>Writes the model as a model file: through the export plug-in that offers the extension, else through the stand-in's own model-file writer.</summary>
     public bool Write3dmFile(string path, FileIO.FileWriteOptions options) { return WriteFile(path, options ?? new FileIO.FileWriteOptions()); }
     public UnitSystem ModelUnitSystem { get; set; } = UnitSystem.Millimeters;
     /// <summary>The web address of the model and its description, written with the model.</summary>
@@ -117,6 +164,8 @@ namespace Rhino
     public string ModelUrlDescription { get; private set; }
     /// <summary>Decimal places shown for model distances.</summary>
     public int ModelDistanceDisplayPrecision { get; set; } = 3;
+    /// <summary>The number with the model's distance display precision.</summary>
+    public string FormatNumber(double value) { return value.ToString("F" + ModelDistanceDisplayPrecision, System.Globalization.CultureInfo.InvariantCulture); }
     string[] m_custom_unit_names = new string[2];
     double[] m_custom_meters = { 1.0, 1.0 };
     /// <summary>The custom unit of model (true) or page space: its name and size in meters.</summary>
@@ -167,6 +216,24 @@ namespace Rhino
     }
     public void AdjustPageUnitSystem(UnitSystem newUnitSystem, bool scale) { PageUnitSystem = newUnitSystem; }
     public LengthUnit PageUnits => LengthUnit.FromKnownUnitSystem(PageUnitSystem);
+    /// <summary>Checks every object's geometry and prints each one that is not valid, a summary and the count of each table;
+    /// the number of objects not valid (the stand-in repairs nothing).</summary>
+    public int Audit(FileIO.TextLog textLog, bool attemptRepair)
+    {
+      int objects = 0, invalid = 0;
+      foreach (var obj in Objects)
+      {
+        objects++;
+        if (obj.Geometry != null && !obj.Geometry.IsValid) { invalid++; textLog?.Print("Object {0} ({1}) is not valid.\n", obj.Id, obj.ObjectType); }
+      }
+      if (textLog == null) return invalid;
+      textLog.Print("Audit Summary:\n");
+      textLog.Print("\t{0} objects checked; {1} not valid.\n", objects, invalid);
+      textLog.Print("Table tally:\n");
+      textLog.Print("\tLayers: {0}\n", System.Linq.Enumerable.Count(Layers));
+      textLog.Print("\tObjects: {0}\n", objects);
+      return invalid;
+    }
     /// <summary>The image files the document's textures use (full paths as stored); with onlyMissing, those not found on disk.</summary>
     public string[] GetEmbeddedFilesList(bool onlyMissing)
     {

@@ -18,6 +18,13 @@ namespace Yak
       Version = new VersionEndpoint(this);
     }
 
+    /// <summary>A client on the sources (one address or folder, or several separated by ';' or ',').</summary>
+    public YakClient(ProductHeaderValue product, string source)
+      : this((source ?? string.Empty).Split(new[] { ';', ',' }, StringSplitOptions.RemoveEmptyEntries).Where(s => !string.IsNullOrWhiteSpace(s)).Select(s => PackageRepositoryFactory.Create(s, product)).ToArray()) { }
+
+    /// <summary>The address of the public package server's API; a setting, pointed at this machine here.</summary>
+    public static string YakApiUrl { get; set; } = "http://localhost/yak/api/v1";
+
     public IPackageRepository[] Repositories { get; }
     /// <summary>The folder packages are installed into, one sub-folder per package and version.</summary>
     public string PackageFolder { get; set; }
@@ -114,6 +121,9 @@ namespace Yak
       Install(file);
       progress?.Report($"Installed {name} ({version})");
     }
+
+    /// <summary>Installs the version of the package (its latest when null).</summary>
+    public Task Install(string name, Version version, IProgress<string> progress) { return Install(name, version?.Number, progress); }
 
     /// <summary>Unpacks a package file into PackageFolder\name\version and raises PackageInstalled.</summary>
     public void Install(string file)

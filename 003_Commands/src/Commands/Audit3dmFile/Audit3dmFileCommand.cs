@@ -22,7 +22,7 @@ namespace Commands.Commands.Audit3dmFile
   /// ScriptRunner style lets this command call RunScript for the scripted fallback.
   /// </summary>
   [CommandStyle(Style.ScriptRunner)]
-  public class Audit3dmFileCommand : Command
+  public class Audit3dmFileCommand : Rhino.Commands.Command
   {
     /// <summary>
     /// Volatile plus the lock below gives double-checked lazy creation of one shared auditor for
@@ -101,7 +101,7 @@ namespace Commands.Commands.Audit3dmFile
           }
           else if (go.OptionIndex() == pathOption)
           {
-            using (OpenFileDialog dlg = new OpenFileDialog())
+            using (Eto.Forms.OpenFileDialog dlg = new Eto.Forms.OpenFileDialog())
             {
               dlg.Filters.Add(new FileFilter(Localization.LocalizeString("Rhino 3dm Files", 3388), "3dm"));
               var dlgResult = dlg.ShowDialog(Application.Instance.MainForm);

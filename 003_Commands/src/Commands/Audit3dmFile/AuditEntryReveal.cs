@@ -502,6 +502,12 @@ public static partial class AuditEntryReveal
     return SelectObjectsUsingMaterialIds(doc, ids, viewModel);
   }
 
+  /// <summary>Selects every object that references any of the render material ids; the selected count.</summary>
+  private static int SelectObjectsUsingMaterialIds(RhinoDoc doc, HashSet<Guid> renderMaterialIds, AuditViewModel viewModel)
+  {
+    return SelectAll(doc, doc.Objects.Where(o => ObjectUsesAnyMaterial(o, renderMaterialIds)).ToList(), viewModel);
+  }
+
   private static bool ObjectUsesAnyMaterial(RhinoObject obj, HashSet<Guid> renderMaterialIds)
   {
     // An object matches when any one of its slots, whether front, backface or subobject, holds one

@@ -221,13 +221,13 @@ namespace Commands.Commands.Audit3dmFile
 
           // The end-of-file chunk is closed before the break so the reader is left balanced when
           // the archive is closed.
-          if (typeCode == TcodeParser.TCODE_ENDOFFILE)
+          if (typeCode == File3dmTypeCodes.TCODE_ENDOFFILE)
           {
             archive.Reader.EndRead3dmChunk(true);
             break;
           }
 
-          if (typeCode == TcodeParser.TCODE_OBJECT_TABLE)
+          if (typeCode == File3dmTypeCodes.TCODE_OBJECT_TABLE)
           {
             // Phase 1: read only the record headers of the object table so the sizes are known immediately.
             // Detailed parsing of the records is deferred to LoadDetailedDataForEntries.
@@ -298,7 +298,7 @@ namespace Commands.Commands.Audit3dmFile
 
       // Fill in the details of the object table records whose headers were gathered above.
       LoadDetailedDataForEntries(
-        AuditEntries.FirstOrDefault(e => e.TCODE == TcodeParser.TCODE_OBJECT_TABLE)?.Children,
+        AuditEntries.FirstOrDefault(e => e.TCODE == File3dmTypeCodes.TCODE_OBJECT_TABLE)?.Children,
         progress,
         cancelToken);
 
@@ -372,7 +372,7 @@ namespace Commands.Commands.Audit3dmFile
     }
 
     /// <summary>
-    /// Finds every top-level user table entry (<c>TcodeParser.TCODE_USER_TABLE</c>) and folds
+    /// Finds every top-level user table entry (<c>File3dmTypeCodes.TCODE_USER_TABLE</c>) and folds
     /// every one beyond the first into the first: the survivor's <see cref="AuditEntry.SizeInBytes"/> grows
     /// by the duplicates' sizes and its Children list is extended with the duplicates'
     /// children. All other entries are removed from <see cref="AuditEntries"/>.
@@ -382,7 +382,7 @@ namespace Commands.Commands.Audit3dmFile
       if (AuditEntries == null) return;
 
       var userDataEntries = AuditEntries
-        .Where(e => e != null && e.TCODE == TcodeParser.TCODE_USER_TABLE)
+        .Where(e => e != null && e.TCODE == File3dmTypeCodes.TCODE_USER_TABLE)
         .ToList();
       // With zero or one user table there is nothing to fold.
       if (userDataEntries.Count <= 1) return;
@@ -413,7 +413,7 @@ namespace Commands.Commands.Audit3dmFile
         return;
 
       // 1. Find the user table container
-      var rdkContainer = AuditEntries.FirstOrDefault(e => e != null && e.TCODE == TcodeParser.TCODE_USER_TABLE);
+      var rdkContainer = AuditEntries.FirstOrDefault(e => e != null && e.TCODE == File3dmTypeCodes.TCODE_USER_TABLE);
       // Render contents hang under the first user table record whose PluginId is the RDK plug-in
       // id. Without that record nothing is attached.
       if (rdkContainer?.Children == null)
@@ -538,7 +538,7 @@ namespace Commands.Commands.Audit3dmFile
 
         // TCODE_ENDOFTABLE closes the table body. The caller then closes the table chunk itself,
         // so the reader must stop right here.
-        if (tcode == TcodeParser.TCODE_ENDOFTABLE)
+        if (tcode == File3dmTypeCodes.TCODE_ENDOFTABLE)
         {
           // End of this table body
           reader.EndRead3dmChunk(true);
@@ -735,19 +735,19 @@ namespace Commands.Commands.Audit3dmFile
           {
             // Layer rows were already filled from Layers in Audit3dm File. Going over them again
             // would overwrite the full path names with short ones.
-            case TcodeParser.TCODE_LAYER_TABLE:
+            case File3dmTypeCodes.TCODE_LAYER_TABLE:
               // Layer rows are filled in from the layer table read in ReadArchiveInfo.
               continue;
 
-            case TcodeParser.TCODE_PROPERTIES_TABLE:
-            case TcodeParser.TCODE_SETTINGS_TABLE:
-            case TcodeParser.TCODE_USER_TABLE:
-            case TcodeParser.TCODE_OBSOLETE_LAYERSET_TABLE:
-            case TcodeParser.TCODE_TEXTURE_MAPPING_TABLE:
-            case TcodeParser.TCODE_HISTORYRECORD_TABLE:
+            case File3dmTypeCodes.TCODE_PROPERTIES_TABLE:
+            case File3dmTypeCodes.TCODE_SETTINGS_TABLE:
+            case File3dmTypeCodes.TCODE_USER_TABLE:
+            case File3dmTypeCodes.TCODE_OBSOLETE_LAYERSET_TABLE:
+            case File3dmTypeCodes.TCODE_TEXTURE_MAPPING_TABLE:
+            case File3dmTypeCodes.TCODE_HISTORYRECORD_TABLE:
               continue;
 
-            case TcodeParser.TCODE_OBJECT_TABLE:
+            case File3dmTypeCodes.TCODE_OBJECT_TABLE:
               // Both variants record whether any layer index was corrected.
               entryLayerReconciled = liveDocumentBacked
                 ? FillObjectTableFromDoc(openDoc, entry.Children, updated, token)
@@ -756,37 +756,37 @@ namespace Commands.Commands.Audit3dmFile
                 layerAssignmentCorrected = true;
               continue;
 
-            case TcodeParser.TCODE_MATERIAL_TABLE: // Materials
+            case File3dmTypeCodes.TCODE_MATERIAL_TABLE: // Materials
               FillByIndex(entry.Children,
                 i => DetailsOf(file.AllMaterials.FindIndex(i)),
                 updated, token);
               break;
 
-            case TcodeParser.TCODE_LINETYPE_TABLE: // Linetypes
+            case File3dmTypeCodes.TCODE_LINETYPE_TABLE: // Linetypes
               FillByIndex(entry.Children,
                 i => DetailsOf(file.AllLinetypes.FindIndex(i)),
                 updated, token);
               break;
 
-            case TcodeParser.TCODE_GROUP_TABLE: // Groups
+            case File3dmTypeCodes.TCODE_GROUP_TABLE: // Groups
               FillByIndex(entry.Children,
                 i => DetailsOf(file.AllGroups.FindIndex(i)),
                 updated, token);
               break;
 
-            case TcodeParser.TCODE_DIMSTYLE_TABLE: // Dimension styles
+            case File3dmTypeCodes.TCODE_DIMSTYLE_TABLE: // Dimension styles
               FillByIndex(entry.Children,
                 i => DetailsOf(file.AllDimStyles.FindIndex(i)),
                 updated, token);
               break;
 
-            case TcodeParser.TCODE_HATCHPATTERN_TABLE: // Hatch patterns
+            case File3dmTypeCodes.TCODE_HATCHPATTERN_TABLE: // Hatch patterns
               FillByIndex(entry.Children,
                 i => DetailsOf(file.AllHatchPatterns.FindIndex(i)),
                 updated, token);
               break;
 
-            case TcodeParser.TCODE_INSTANCE_DEFINITION_TABLE: // Instance definitions
+            case File3dmTypeCodes.TCODE_INSTANCE_DEFINITION_TABLE: // Instance definitions
               IList<InstanceDefinitionGeometry> idefList = file.AllInstanceDefinitions;
               // Instance definitions are indexed straight into the list. An index out of range
               // throws, which FillByIndex catches.
@@ -801,13 +801,13 @@ namespace Commands.Commands.Audit3dmFile
                 updated, token);
               break;
 
-            case TcodeParser.TCODE_BITMAP_TABLE: // Bitmaps
+            case File3dmTypeCodes.TCODE_BITMAP_TABLE: // Bitmaps
               FillByIndex(entry.Children,
                 i => DetailsOf(file.Manifest.FindIndex(i, ModelComponentType.Image)),
                 updated, token);
               break;
 
-            case TcodeParser.TCODE_LIGHT_TABLE: // Lights
+            case File3dmTypeCodes.TCODE_LIGHT_TABLE: // Lights
               FillByIndex(entry.Children,
                 i => DetailsOf(file.Manifest.FindIndex(i, ModelComponentType.RenderLight)),
                 updated, token);
@@ -1283,7 +1283,7 @@ namespace Commands.Commands.Audit3dmFile
 
           // User-data tables: pull the table's GUID out of this chunk's text dump
           // and seed PluginId so the records inside can resolve their plug-in.
-          if (entry.TCODE == TcodeParser.TCODE_USER_TABLE)
+          if (entry.TCODE == File3dmTypeCodes.TCODE_USER_TABLE)
           {
             Guid id = FindUserTableId(chunkLinesArr);
             entry.Id = id;
@@ -1302,12 +1302,12 @@ namespace Commands.Commands.Audit3dmFile
       }
 
       // Parse out the named table items
-      if (entry.TCODE == TcodeParser.TCODE_PROPERTIES_TABLE)
+      if (entry.TCODE == File3dmTypeCodes.TCODE_PROPERTIES_TABLE)
       {
         ParseTable(fileOffset, entry, TcodeParser.MatchablePropertiesTcodes, chunkLinesArr);
       }
 
-      if (entry.TCODE == TcodeParser.TCODE_SETTINGS_TABLE)
+      if (entry.TCODE == File3dmTypeCodes.TCODE_SETTINGS_TABLE)
       {
         ParseTable(fileOffset, entry, TcodeParser.MatchableSettingsTcodes, chunkLinesArr);
       }
@@ -1437,7 +1437,7 @@ namespace Commands.Commands.Audit3dmFile
 
         // User records take their plug-in from the nearest user table id above them,
         // falling back to the table's own plug-in.
-        if (tableEntry.TCODE == TcodeParser.TCODE_USER_TABLE && recordTcode == TcodeParser.TCODE_USER_RECORD)
+        if (tableEntry.TCODE == File3dmTypeCodes.TCODE_USER_TABLE && recordTcode == File3dmTypeCodes.TCODE_USER_RECORD)
         {
           // A user table dump may hold several tables. The nearest id above the record ties it to
           // the right plug-in.
@@ -1722,7 +1722,7 @@ namespace Commands.Commands.Audit3dmFile
 
       foreach (var userData in userDataInfos)
       {
-        var child = AuditEntry.Create(0, TcodeParser.TCODE_OPENNURBS_CLASS_USERDATA);
+        var child = AuditEntry.Create(0, File3dmTypeCodes.TCODE_OPENNURBS_CLASS_USERDATA);
         child.SizeInBytes = userData.SizeInBytes;
         child.PluginId = userData.PluginId;
         child.PluginName = ResolveUserDataPluginName(userData.PluginId, userData.ClassName);
@@ -1741,13 +1741,13 @@ namespace Commands.Commands.Audit3dmFile
       // set.
       if (m_layerOrganizedCache != null) return m_layerOrganizedCache;
 
-      var objectTable = AuditEntries?.FirstOrDefault(e => e.TCODE == TcodeParser.TCODE_OBJECT_TABLE);
+      var objectTable = AuditEntries?.FirstOrDefault(e => e.TCODE == File3dmTypeCodes.TCODE_OBJECT_TABLE);
 
       AuditEntry NewLayerNode(LayerLite info, string name, int layerIndex) => new AuditEntry
       {
         Id = CreateSyntheticLayerGuid(info?.Id ?? Guid.Empty, info?.Index ?? layerIndex),
         Name = name,
-        TCODE = TcodeParser.TCODE_LAYER_TABLE,
+        TCODE = File3dmTypeCodes.TCODE_LAYER_TABLE,
         ModelComponentType = ModelComponentType.Layer,
         LayerIndex = info?.Index ?? layerIndex,
         IsTable = false,
@@ -1921,7 +1921,7 @@ namespace Commands.Commands.Audit3dmFile
       var augmentedAuditEntries = new List<AuditEntry>();
       foreach (var entry in AuditEntries)
       {
-        if (entry.TCODE == TcodeParser.TCODE_OBJECT_TABLE && OrganizeObjectTableByLayer)
+        if (entry.TCODE == File3dmTypeCodes.TCODE_OBJECT_TABLE && OrganizeObjectTableByLayer)
         {
           var organised = GetObjectTableOrganizedByLayer();
           if (organised.Count > 0)

@@ -510,9 +510,9 @@ namespace Commands.Commands.ImportExportSettings
             finally
             {
                 // Runs on every exit path, including early returns and swallowed exceptions, so
-                // every error that carries a severity reaches the debug log once.
+                // every important error reaches the debug log once.
                 foreach (var error in errors)
-                    if(error.Severity!= TransferSettingsUtilities.ErrorSeverity.None)
+                    if(error.Severity!= TransferSettingsUtilities.CopyErrorSeverity.Unimportant)
                         HostUtils.LogDebugEvent($"{error.Message}");
             }
             // Reached when an exception was swallowed, or when CurrentSource matched none of the

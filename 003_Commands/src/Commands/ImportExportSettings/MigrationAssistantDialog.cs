@@ -11,6 +11,7 @@ using Rhino.Resources.Assets;
 using Rhino.Resources.Assets.Rhino.Eto;
 using Rhino.Resources;
 using System.Text.Json;
+using Fonts = Eto.Drawing.Fonts;
 
 namespace Commands.Commands.ImportExportSettings
 {

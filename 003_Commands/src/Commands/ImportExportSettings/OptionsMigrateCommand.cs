@@ -5,6 +5,7 @@ using Rhino.Commands;
 using Rhino.Input.Custom;
 using Rhino.Runtime;
 using Rhino.UI;
+using Command = Rhino.Commands.Command;
 using static Commands.Commands.ImportExportSettings.TransferSettingsUtilities;
 
 namespace Commands.Commands.ImportExportSettings
@@ -65,9 +66,9 @@ namespace Commands.Commands.ImportExportSettings
         {
           return Result.Cancel;
         }
-        // An Error source ends the command as Success without migrating anything or printing the
+        // Starting fresh ends the command as Success without migrating anything or printing the
         // restart message.
-        if(typedViewmodel.Source == MigrationAssistantViewModel.Source.Error)
+        if(typedViewmodel.Source == MigrationAssistantViewModel.Source.NewRhino)
         {
           return Result.Success;
         }

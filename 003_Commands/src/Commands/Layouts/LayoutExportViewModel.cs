@@ -8,7 +8,6 @@ using Rhino.FileIO;
 using Rhino.Runtime.InteropWrappers;
 using Rhino.UI;
 using Rhino.Display;
-using Rhino.PersistentSettings;
 using Rhino.Resources;
 using Rhino.Resources.Assets;
 

@@ -97,7 +97,7 @@ namespace Commands.Commands.Layouts
         GetInteger getint = new GetInteger();
         getint.SetCommandPrompt(LocalizeString("Layout page number to import", 2840));
         // Only the lower bound is enforced here, so the upper bound is checked after the prompt.
-        getint.SetLowerLimit(1, true);
+        getint.SetLowerLimit(1, false);
         getint.SetDefaultInteger(1);
         getint.Get();
         if (getint.CommandResult() != Result.Success)

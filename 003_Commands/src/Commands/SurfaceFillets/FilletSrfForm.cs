@@ -11,6 +11,8 @@ using Rhino.Input;
 using Rhino.Input.Custom;
 using Rhino.UI;
 using Rhino.FileIO;
+using Rhino;
+using Slider = Rhino.UI.Controls.Slider;
 
 namespace Commands.Commands.SurfaceFillets
 {
@@ -216,7 +218,7 @@ namespace Commands.Commands.SurfaceFillets
       _sldRadius.BindDataContext(c => c.Value1, (FilletSrfViewModel m) => m.Radius, DualBindingMode.TwoWay);
       _sldRadius.Value1 = ViewModel.Radius;
 
-      _stackLayout.AddRange(new[] { layout });
+      _stackLayout.AddRange(new StackLayoutItem[] { layout });
       // Always builds the full dialog: the minimalUI argument passed in is not used here.
       base.AddComponents(minimalUI:false);
 

@@ -143,10 +143,10 @@ namespace Commands.Commands.SurfaceFillets
         // An unlisted blend type leaves rc false.
         switch (_nBlendType)
         {
-          case BlendType.CircularArc:
+          case FilletModeOptionDefinition.BlendType.CircularArc:
             rc = stf.RationalArcs(_nRailDegree, ExtendOn, Fillets);
             break;
-          case BlendType.Polynomial:
+          case FilletModeOptionDefinition.BlendType.Polynomial:
             switch (_nBlendDegree)
             {
               case BlendDegree.Cubic:
@@ -163,7 +163,7 @@ namespace Commands.Commands.SurfaceFillets
                 break;
             }
             break;
-          case BlendType.G2Quintic:
+          case FilletModeOptionDefinition.BlendType.G2Quintic:
             rc = stf.G2ChordalQuintic(_nRailDegree, ExtendOn, Fillets);
             break;
         }

@@ -678,7 +678,7 @@ namespace Commands.Commands.SurfaceFillets
                         _form?.DoClose();
                     }
 
-                    if (Result.Cancel == getobjectRes)
+                    if (GetResult.Cancel == getobjectRes)
                     {
                         ClearAllPreviewSurfaces();
 

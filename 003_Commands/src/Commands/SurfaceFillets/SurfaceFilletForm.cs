@@ -7,6 +7,7 @@ using Rhino;
 using Rhino.FileIO;
 using Rhino.UI;
 using Rhino.UI.Controls;
+using Slider = Rhino.UI.Controls.Slider;
 
 namespace Commands.Commands.SurfaceFillets
 {

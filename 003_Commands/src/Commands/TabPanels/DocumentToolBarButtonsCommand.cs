@@ -117,12 +117,12 @@ namespace Commands.Commands.TabPanels
       GetOption go = new GetOption();
       go.SetCommandPrompt("File to process");
 
-      foreach (var file in RuiCache.GlobalInstance.Files)
+      foreach (var ruiFile in RuiCache.GlobalInstance.Files)
       {
-        var optionName = MakeValidOptionName(file.Alias, files);
+        var optionName = MakeValidOptionName(ruiFile.Alias, files);
         // Only files whose option was actually added (nonzero index) are offered for selection.
         if (optionName is not null && go.AddOption(optionName) != 0)
-          files[optionName] = file;
+          files[optionName] = ruiFile;
       }
 
       if (files.Count == 0)

@@ -4,6 +4,7 @@ using System;
 
 using Eto.Drawing;
 using Eto.Forms;
+using Command = Rhino.Commands.Command;
 
 using Rhino;
 using Rhino.Commands;

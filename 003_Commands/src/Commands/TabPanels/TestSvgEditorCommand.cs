@@ -2,6 +2,7 @@ using Rhino;
 using Rhino.UI;
 using Rhino.UI.Internal.TabPanels.SvgEditor;
 using Rhino.Commands;
+using Rhino.Input;
 using Rhino.Input.Custom;
 using System;
 using System.Collections.Generic;

@@ -45,7 +45,7 @@ namespace IOComponents.Rhinoceros.Annotations
             {
                 // The last two arguments are the minimum and maximum segment lengths, and 0 means
                 // no upper limit. A null result leaves points null, which falls through to None.
-                points = curve.ToPolyline(DocumentTolerance(), DocumentAngleTolerance(), 0.1d, 0d)?.ToArray();
+                points = curve.ToPolyline(DocumentTolerance(), DocumentAngleTolerance(), 0.1d, 0d)?.ToPolyline().ToArray();
                 if (points?.Length > 1)
                     return LeaderCurveStyle.Straight;
             }

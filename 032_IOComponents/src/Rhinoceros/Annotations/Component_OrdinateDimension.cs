@@ -92,7 +92,7 @@ namespace IOComponents.Rhinoceros.Annotations
                 Optional = true,
             },
             ZuiComponent.ParamRelevance.Secondary),
-            new ZuiComponent.ParamDefinition(new Params.Param_ModelAnnotationStyle()
+            new ZuiComponent.ParamDefinition(new Grasshopper.Rhinoceros.Annotations.Params.Param_ModelAnnotationStyle()
             {
                 Name = "Style",
                 NickName = "As",
@@ -100,7 +100,7 @@ namespace IOComponents.Rhinoceros.Annotations
                 Optional = true,
             },
             ZuiComponent.ParamRelevance.Primary),
-            new ZuiComponent.ParamDefinition(new Params.Param_AnnotationTextSettings()
+            new ZuiComponent.ParamDefinition(new Grasshopper.Rhinoceros.Annotations.Params.Param_AnnotationTextSettings()
             {
                 Name = "Text Settings",
                 NickName = "Te",
@@ -108,7 +108,7 @@ namespace IOComponents.Rhinoceros.Annotations
                 Optional = true,
             },
             ZuiComponent.ParamRelevance.Secondary),
-            new ZuiComponent.ParamDefinition(new Params.Param_AnnotationUnitsSettings()
+            new ZuiComponent.ParamDefinition(new Grasshopper.Rhinoceros.Annotations.Params.Param_AnnotationUnitsSettings()
             {
                 Name = "Units Settings",
                 NickName = "Un",
@@ -116,7 +116,7 @@ namespace IOComponents.Rhinoceros.Annotations
                 Optional = true,
             },
             ZuiComponent.ParamRelevance.Secondary),
-            new ZuiComponent.ParamDefinition(new Params.Param_AnnotationToleranceSettings()
+            new ZuiComponent.ParamDefinition(new Grasshopper.Rhinoceros.Annotations.Params.Param_AnnotationToleranceSettings()
             {
                 Name = "Tolerance Settings",
                 NickName = "To",
@@ -194,28 +194,28 @@ namespace IOComponents.Rhinoceros.Annotations
                 Description = "Dimension text. If left empty the measured distance to the base point will be used.",
             },
             ZuiComponent.ParamRelevance.Secondary),
-            new ZuiComponent.ParamDefinition(new Params.Param_ModelAnnotationStyle()
+            new ZuiComponent.ParamDefinition(new Grasshopper.Rhinoceros.Annotations.Params.Param_ModelAnnotationStyle()
             {
                 Name = "Style",
                 NickName = "As",
                 Description = "The annotation style.",
             },
             ZuiComponent.ParamRelevance.Primary),
-            new ZuiComponent.ParamDefinition(new Params.Param_AnnotationTextSettings()
+            new ZuiComponent.ParamDefinition(new Grasshopper.Rhinoceros.Annotations.Params.Param_AnnotationTextSettings()
             {
                 Name = "Text Settings",
                 NickName = "Te",
                 Description = "Text Settings",
             },
             ZuiComponent.ParamRelevance.Secondary),
-            new ZuiComponent.ParamDefinition(new Params.Param_AnnotationUnitsSettings()
+            new ZuiComponent.ParamDefinition(new Grasshopper.Rhinoceros.Annotations.Params.Param_AnnotationUnitsSettings()
             {
                 Name = "Units Settings",
                 NickName = "Un",
                 Description = "Units Settings",
             },
             ZuiComponent.ParamRelevance.Secondary),
-            new ZuiComponent.ParamDefinition(new Params.Param_AnnotationToleranceSettings()
+            new ZuiComponent.ParamDefinition(new Grasshopper.Rhinoceros.Annotations.Params.Param_AnnotationToleranceSettings()
             {
                 Name = "Tolerance Settings",
                 NickName = "To",

@@ -196,7 +196,7 @@ namespace IOComponents.Rhinoceros.Cache
 
     protected internal override bool Read(GH_IReader reader)
     {
-      return ReadValue(reader, ref _Attributes);
+      return ReadValue(reader, out _Attributes);
     }
 
     #endregion

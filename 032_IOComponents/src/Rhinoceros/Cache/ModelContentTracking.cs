@@ -18,20 +18,20 @@ internal static class ModelContentTracking
     /// </summary>
     static readonly Dictionary<Type, ContentType> TypeMap = new()
     {
-        {typeof(RhinoObject), ModelObject},        
-        {typeof(LightObject), ModelLight},
-        {typeof(InstanceDefinition), ModelInstanceDefinition},        
-        {typeof(Layer), ModelLayer},
-        {typeof(Linetype), ModelLinetype},
-        {typeof(HatchPattern), ModelHatchPattern},
-        {typeof(DimensionStyle), ModelDimStyle},
-        {typeof(SectionStyle), ModelSectionStyle},
-        {typeof(Material), DocumentMaterial},
-        {typeof(RenderMaterial), RenderMaterial},
-        {typeof(RenderTexture), RenderTexture},
-        {typeof(RenderEnvironment), RenderEnvironment},
-        {typeof(RhinoView), ModelView },
-        {typeof(RhinoPageView), PageView},
+        {typeof(RhinoObject), Grasshopper.Rhinoceros.ContentType.Objects},        
+        {typeof(LightObject), Lights},
+        {typeof(InstanceDefinition), InstanceDefinitions},        
+        {typeof(Layer), Layers},
+        {typeof(Linetype), Linetypes},
+        {typeof(HatchPattern), HatchPatterns},
+        {typeof(DimensionStyle), AnnotationStyles},
+        {typeof(SectionStyle), SectionStyles},
+        {typeof(Material), Materials},
+        {typeof(RenderMaterial), RenderMaterials},
+        {typeof(RenderTexture), RenderTextures},
+        {typeof(RenderEnvironment), RenderEnvironments},
+        {typeof(RhinoView), Grasshopper.Rhinoceros.ContentType.Viewports },
+        {typeof(RhinoPageView), Layouts},
     };
 
     /// <summary>
@@ -72,7 +72,7 @@ internal static class ModelContentTracking
 
         if (id is null)
         {
-            id = RenderContent.FromId(document, guid);
+            id = Rhino.Render.RenderContent.FromId(document, guid);
 
             if (id is null)
             {
@@ -85,7 +85,8 @@ internal static class ModelContentTracking
     
     public static bool TryGetTrackInfo(this object content, out ModelContentEnabler.TrackInfo record)
     { 
-        return ModelContentEnabler.Of(content).TryGetTrackInfo(content, out record);
+        record = default;
+        return ModelContentEnabler.Of(content).TryGetTrackInfo(content, ref record);
     }
 
     public static void RemoveTracking(object content)
@@ -108,7 +109,7 @@ internal static class ModelContentTracking
         // to its own entry in the map.
         if (typeof(RhinoObject).IsAssignableFrom(type) && type != typeof(LightObject))
         {
-            return ModelObject;
+            return Grasshopper.Rhinoceros.ContentType.Objects;
         }
 
         return TypeMap.TryGetValue(type, out var result) ? result : ContentType.None;

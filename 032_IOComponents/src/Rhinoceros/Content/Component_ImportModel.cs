@@ -340,13 +340,13 @@ namespace IOComponents.Rhinoceros.Content
         TrySetData(DA, outputs[o++].Param.Name, () => modelToWorld);
         // A null filter passes every item. Items with a null Path are matched as an empty string,
         // so they pass "*" and fail most other patterns.
-        TrySetDataList(DA, outputs[o++].Param.Name, () => newDoc.Objects.Where(x => nameFilter is null || Utility.LikeOperator(x.Path ?? string.Empty, nameFilter)));
-        TrySetDataList(DA, outputs[o++].Param.Name, () => newDoc.Layers.Where(x => layerFilter is null || Utility.LikeOperator(x.Path ?? string.Empty, layerFilter)));
-        TrySetDataList(DA, outputs[o++].Param.Name, () => newDoc.Linetypes.Where(x => linetypeFilter is null || Utility.LikeOperator(x.Path ?? string.Empty, linetypeFilter)));
-        TrySetDataList(DA, outputs[o++].Param.Name, () => newDoc.HatchPatterns.Where(x => hatchPatternFilter is null || Utility.LikeOperator(x.Path ?? string.Empty, hatchPatternFilter)));
-        TrySetDataList(DA, outputs[o++].Param.Name, () => newDoc.AnnotationStyles.Where(x => annotationsFilter is null || Utility.LikeOperator(x.Path ?? string.Empty, annotationsFilter)));
-        TrySetDataList(DA, outputs[o++].Param.Name, () => newDoc.RenderMaterials.Where(x => materialFilter is null || Utility.LikeOperator(x.Path ?? string.Empty, materialFilter)));
-        TrySetDataList(DA, outputs[o++].Param.Name, () => newDoc.InstanceDefinitions.Where(x => blockFilter is null || Utility.LikeOperator(x.Path ?? string.Empty, blockFilter)));
+        TrySetDataList(DA, outputs[o++].Param.Name, () => newDoc.Objects.Where(x => nameFilter is null || Utility.LikeOperator((string)x.Path ?? string.Empty, nameFilter)));
+        TrySetDataList(DA, outputs[o++].Param.Name, () => newDoc.Layers.Where(x => layerFilter is null || Utility.LikeOperator((string)x.Path ?? string.Empty, layerFilter)));
+        TrySetDataList(DA, outputs[o++].Param.Name, () => newDoc.Linetypes.Where(x => linetypeFilter is null || Utility.LikeOperator((string)x.Path ?? string.Empty, linetypeFilter)));
+        TrySetDataList(DA, outputs[o++].Param.Name, () => newDoc.HatchPatterns.Where(x => hatchPatternFilter is null || Utility.LikeOperator((string)x.Path ?? string.Empty, hatchPatternFilter)));
+        TrySetDataList(DA, outputs[o++].Param.Name, () => newDoc.AnnotationStyles.Where(x => annotationsFilter is null || Utility.LikeOperator((string)x.Path ?? string.Empty, annotationsFilter)));
+        TrySetDataList(DA, outputs[o++].Param.Name, () => newDoc.RenderMaterials.Where(x => materialFilter is null || Utility.LikeOperator((string)x.Path ?? string.Empty, materialFilter)));
+        TrySetDataList(DA, outputs[o++].Param.Name, () => newDoc.InstanceDefinitions.Where(x => blockFilter is null || Utility.LikeOperator((string)x.Path ?? string.Empty, blockFilter)));
       }
     }
 

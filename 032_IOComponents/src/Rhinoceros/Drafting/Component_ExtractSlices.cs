@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Threading;
-using Common.GrasshopperEx;
 using Common.RhinoEx;
 using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;

@@ -155,7 +155,7 @@ public class Component_ObjectRenderAttributes : ZuiComponent
 
   protected override System.Drawing.Bitmap Icon => IOComponents.Properties.Resources.RenderAttributes_24x24;
 
-  public Component_ObjectRenderAttributes() : base("Render Attributes", "Render", "Object render attributes", ModuleOptions.ComponentsCategory, ModuleOptions.RenderAttributes) { }
+  public Component_ObjectRenderAttributes() : base("Render Attributes", "Render", "Object render attributes", ModuleOptions.ComponentsCategory, ModuleOptions.ObjectRenderAttributes) { }
 
   protected override ParamDefinition[] Inputs => inputs;
 

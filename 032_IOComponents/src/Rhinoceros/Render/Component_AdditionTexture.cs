@@ -6,7 +6,6 @@ using Grasshopper.Kernel.Parameters;
 
 using Rhino;
 using Rhino.Render;
-using Rhino.Render.ChangeQueue;
 using Rhino.Runtime;
 
 using Grasshopper.Rhinoceros.Render;

@@ -6,7 +6,7 @@ using Grasshopper.Kernel.Parameters;
 
 using Rhino;
 using Rhino.DocObjects;
-using Rhino.DocObjects.Environment;
+using BackgroundProjections = Rhino.Render.SimulatedEnvironment.BackgroundProjections;
 using Rhino.Display;
 using Rhino.Render;
 

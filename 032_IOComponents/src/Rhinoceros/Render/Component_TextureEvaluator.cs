@@ -13,7 +13,6 @@ using Rhino.Render;
 
 using Rhino.Geometry;
 
-using static Grasshopper.Rhinoceros.Render.GH_PersistentParamExtension;
 
 namespace IOComponents.Rhinoceros.Render
 {

@@ -14,6 +14,7 @@ namespace Eto.Headless
   public class HeadlessHandler
   {
     readonly Dictionary<string, object> _values = new Dictionary<string, object>();
+    static Screen s_screen;
 
     /// <summary>The widget this handler belongs to (none for message boxes and shared handlers).</summary>
     public Widget Widget { get; private set; }
@@ -32,6 +33,25 @@ namespace Eto.Headless
         case "Enabled": case "Visible": return true;
         case "SelectedIndex": return -1;
         case "ID": return null;
+        // the platform has one screen, of a common size, and every window is on it
+        case "PrimaryScreen": case "Screen":
+          if (type == typeof(Screen)) return s_screen ?? (s_screen = new Screen());
+          break;
+        case "Screens":
+          if (type == typeof(IEnumerable<Screen>)) return new[] { (Screen)Get("PrimaryScreen", typeof(Screen)) };
+          break;
+        case "Bounds": case "WorkingArea": case "RealBounds": case "RealWorkingArea":
+          if (HandlerType == typeof(Screen.IHandler)) return new Drawing.RectangleF(0, 0, 1920, 1080);
+          break;
+        case "Scale": case "RealScale": case "LogicalPixelSize":
+          if (HandlerType == typeof(Screen.IHandler)) return 1f;
+          break;
+        case "BitsPerPixel":
+          if (HandlerType == typeof(Screen.IHandler)) return 32;
+          break;
+        case "IsPrimary":
+          if (HandlerType == typeof(Screen.IHandler)) return true;
+          break;
         case "Width": return ((Drawing.Size)Get("Size", typeof(Drawing.Size))).Width;
         case "Height": return ((Drawing.Size)Get("Size", typeof(Drawing.Size))).Height;
         // a grid's selected items are the items of its data store at its selected rows

@@ -25,6 +25,7 @@ namespace Rhino.ApplicationSettings
     public static System.Drawing.Color SelectedObjectColor { get; set; } = System.Drawing.Color.Yellow;
     public static System.Drawing.Color FeedbackColor { get; set; } = System.Drawing.Color.Black;
     public static System.Drawing.Color TrackingColor { get; set; } = System.Drawing.Color.White;
+    public static System.Drawing.Color ViewportBackgroundColor { get; set; } = System.Drawing.Color.FromArgb(190, 190, 190);
     public static System.Drawing.Color CrosshairColor { get; set; } = System.Drawing.Color.Black;
     public static System.Drawing.Color CurrentLayerBackgroundColor { get; set; } = System.Drawing.Color.FromArgb(192, 192, 192);
     static readonly System.Collections.Generic.Dictionary<WidgetColor, System.Drawing.Color> s_widget = new System.Collections.Generic.Dictionary<WidgetColor, System.Drawing.Color>

@@ -75,5 +75,24 @@ namespace Rhino.Display
     }
     public static bool UpdateDisplayMode(DisplayModeDescription displayMode) { return displayMode != null && GetDisplayMode(displayMode.Id) != null; }
     public static bool DeleteDiplayMode(Guid id) { return s_modes.RemoveAll(m => m.Id == id) > 0; }
+    /// <summary>
+    /// Adds the display mode a display mode file holds (a "[DisplayMode\id]" section with its
+    /// "Name="); the new mode's id, or Guid.Empty when the file holds none.
+    /// </summary>
+    public static Guid ImportFromFile(string filename, bool showUi)
+    {
+      string[] lines;
+      try { lines = System.IO.File.ReadAllLines(filename); }
+      catch (Exception e) when (e is System.IO.IOException || e is UnauthorizedAccessException || e is ArgumentException || e is NotSupportedException) { return Guid.Empty; }
+      bool inMode = false;
+      foreach (var raw in lines)
+      {
+        var line = raw.Trim();
+        if (line.StartsWith("[")) { inMode = line.StartsWith("[DisplayMode\\", StringComparison.OrdinalIgnoreCase); continue; }
+        if (inMode && line.StartsWith("Name=", StringComparison.OrdinalIgnoreCase))
+          return AddDisplayMode(line.Substring(5));
+      }
+      return Guid.Empty;
+    }
   }
 }

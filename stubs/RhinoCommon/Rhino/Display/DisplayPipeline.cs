@@ -90,7 +90,11 @@ namespace Rhino.Display
 
     readonly System.Collections.Generic.Stack<Transform> m_model_transforms = new System.Collections.Generic.Stack<Transform>();
     /// <summary>The transform applied to drawn geometry: the last pushed one, else identity.</summary>
-    public Transform ModelTransform => m_model_transforms.Count > 0 ? m_model_transforms.Peek() : Transform.Identity;
+    public Transform ModelTransform
+    {
+      get => m_model_transforms.Count > 0 ? m_model_transforms.Peek() : Transform.Identity;
+      set { if (m_model_transforms.Count > 0) m_model_transforms.Pop(); m_model_transforms.Push(value); }
+    }
     public void PushModelTransform(Transform xform) { m_model_transforms.Push(xform); }
     public void PopModelTransform() { if (m_model_transforms.Count > 0) m_model_transforms.Pop(); }
     public bool SupportsShading => DisplayPipelineAttributes.ShadingEnabled;

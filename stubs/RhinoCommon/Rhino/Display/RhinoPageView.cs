@@ -5,6 +5,18 @@ namespace Rhino.Display
   {
     internal RhinoPageView(RhinoDoc doc, string name) : base(doc, name) { PageName = name; }
     public string PageName { get; set; }
+    readonly System.Collections.Generic.List<int> m_groups = new System.Collections.Generic.List<int>();
+    /// <summary>Puts the layout in the layout group of the index.</summary>
+    public bool AddToPageViewGroup(int groupIndex)
+    {
+      if (Document?.PageViewGroups[groupIndex] == null || m_groups.Contains(groupIndex)) return false;
+      m_groups.Add(groupIndex);
+      return true;
+    }
+    public bool RemoveFromPageViewGroup(int groupIndex) { return m_groups.Remove(groupIndex); }
+    internal bool IsInPageViewGroup(int groupIndex) { return m_groups.Contains(groupIndex); }
+    /// <summary>Raised when a layout's properties change (the stand-in raises it for no change yet).</summary>
+    public static event System.EventHandler<PageViewPropertiesChangeEventArgs> PageViewPropertiesChange;
     public double PageWidth { get; set; } = 297;
     public double PageHeight { get; set; } = 210;
     public int PageNumber { get; set; }

@@ -52,6 +52,53 @@ namespace Rhino.Display
     public Point3d CameraTarget { get { return CameraLocation + CameraDirection; } }
     public System.Drawing.Size Size { get; set; }
     public System.Drawing.Rectangle Bounds => new System.Drawing.Rectangle(0, 0, Size.Width, Size.Height);
+    public bool ConstructionGridVisible { get; set; } = true;
+    public bool ConstructionAxesVisible { get; set; } = true;
+    /// <summary>Sets the pixel rectangle the viewport draws into (its size).</summary>
+    public bool SetScreenPort(int left, int right, int bottom, int top)
+    {
+      if (right <= left || bottom == top) return false;
+      Size = new System.Drawing.Size(right - left, Math.Abs(bottom - top));
+      return true;
+    }
+    /// <summary>Turns the camera around its target: a degree a pixel, across about the world Z axis, up and down about the camera's right.</summary>
+    public bool MouseRotateAroundTarget(System.Drawing.Point mousePreviousPoint, System.Drawing.Point mouseCurrentPoint)
+    {
+      var target = CameraTarget;
+      var right = Vector3d.CrossProduct(CameraDirection, CameraUp);
+      if (!right.Unitize()) return false;
+      var xform = Transform.Rotation(-(mouseCurrentPoint.Y - mousePreviousPoint.Y) * Math.PI / 180, right, target)
+                * Transform.Rotation(-(mouseCurrentPoint.X - mousePreviousPoint.X) * Math.PI / 180, Vector3d.ZAxis, target);
+      var location = CameraLocation; location.Transform(xform);
+      var direction = CameraDirection; direction.Transform(xform);
+      var up = CameraUp; up.Transform(xform);
+      CameraLocation = location; CameraDirection = direction; CameraUp = up;
+      return true;
+    }
+    /// <summary>Moves the camera toward its target when dragged up, away when dragged down: 1% of the distance a pixel.</summary>
+    public bool MouseDollyZoom(System.Drawing.Point mousePreviousPoint, System.Drawing.Point mouseCurrentPoint)
+    {
+      var target = CameraTarget;
+      CameraDirection = CameraDirection * Math.Pow(1.01, mouseCurrentPoint.Y - mousePreviousPoint.Y);
+      CameraLocation = target - CameraDirection;
+      return true;
+    }
+    /// <summary>Moves the camera and its target sideways with the mouse: a pixel is the target distance over the port height.</summary>
+    public bool MouseLateralDolly(System.Drawing.Point mousePreviousPoint, System.Drawing.Point mouseCurrentPoint)
+    {
+      var right = Vector3d.CrossProduct(CameraDirection, CameraUp);
+      var up = CameraUp;
+      if (!right.Unitize() || !up.Unitize()) return false;
+      double step = CameraDirection.Length / Math.Max(1, Size.Height);
+      CameraLocation = CameraLocation - right * ((mouseCurrentPoint.X - mousePreviousPoint.X) * step) + up * ((mouseCurrentPoint.Y - mousePreviousPoint.Y) * step);
+      return true;
+    }
+    /// <summary>Lengthens the lens when dragged up, shortens it when dragged down: 1% a pixel.</summary>
+    public bool MouseAdjustLensLength(System.Drawing.Point mousePreviousPoint, System.Drawing.Point mouseCurrentPoint)
+    {
+      Camera35mmLensLength = Camera35mmLensLength * Math.Pow(1.01, mousePreviousPoint.Y - mouseCurrentPoint.Y);
+      return true;
+    }
     public Plane ConstructionPlane() { return m_cplane; }
     public DocObjects.ConstructionPlane GetConstructionPlane() { return new DocObjects.ConstructionPlane { Plane = m_cplane }; }
     public void PushConstructionPlane(DocObjects.ConstructionPlane cplane) { if (cplane != null) m_cplane = cplane.Plane; }

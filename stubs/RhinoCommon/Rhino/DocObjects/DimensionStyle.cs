@@ -141,7 +141,7 @@ namespace Rhino.DocObjects
     public enum ClippingArrowType { None = 0, NoneReverse = 1, Line = 2, Arrow = 3, OpenArrow = 4, Triangle = 5, OffsetArrow = 6, OffsetTriangle = 7, Rectangle = 8, Ribbon = 9, Inside = 10, QuarterInside = 11, SmallYInside = 12, LongYInside = 13, LongYOutside = 14, FullYInside = 15 }
     public enum LeaderContentAngleStyle { Horizontal = 0, Aligned = 1, Rotated = 2 }
     public enum TextLocation { AboveDimLine = 0, InDimLine = 1, BelowDimLine = 2, HorizontalToScreen = 3, InLine = 4 }
-    public enum LeaderCurveStyle { None = 0, Polyline = 1, Spline = 2 }
+    public enum LeaderCurveStyle { None = 0, Polyline = 1, Spline = 2, Straight = Polyline, Arc = Spline }
     public enum ZeroSuppression { None = 0, SuppressLeading = 1, SuppressTrailing = 2, SuppressLeadingAndTrailing = 3, SuppressZeroFeet = 4, SuppressZeroInches = 8, SuppressZeroFeetAndZeroInches = 12,
       SuppressLeadingZeros = SuppressLeading, SuppressTrailingZeros = SuppressTrailing, SuppressLeadingAndTrailingZeros = SuppressLeadingAndTrailing }
     public enum ToleranceDisplayFormat { None = 0, Symmetrical = 1, Deviation = 2, Limits = 3 }

@@ -10,6 +10,7 @@ namespace Rhino.DocObjects
     /// <summary>A grip of the object with the id, at the given index of its grip list.</summary>
     internal GripObject(Guid ownerId, int index, Point3d location) { OwnerId = ownerId; Index = index; OriginalLocation = CurrentLocation = location; m_geometry = new Point(location); }
     public Guid OwnerId { get; internal set; }
+    public override ObjectType ObjectType => ObjectType.Grip;
     /// <summary>The kind of grip (curve control point, mesh vertex...), as the host's grip classes name it.</summary>
     internal Guid ClassId { get; set; }
     public int Index { get; internal set; }

@@ -22,8 +22,11 @@ namespace Rhino.DocObjects
     EmbeddedFile = 15,
     ObsoleteValue = 16,
     PostEffect = 17,
-    SectionStyle = 18,
     RenderMaterial = 19,
+    SectionStyle = 20,
+    Markup = 21,
+    PageViewGroup = 22,
+    LayoutDetail = 23,
     Mixed = 0xFFFFFFFE
   }
 }

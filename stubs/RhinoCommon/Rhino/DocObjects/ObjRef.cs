@@ -43,20 +43,34 @@ namespace Rhino.DocObjects
     public GeometryBase Geometry() { return m_piece ?? m_object?.Geometry; }
     public Curve Curve() { return Geometry() as Curve; }
     public BrepEdge Edge() { return Geometry() as BrepEdge; }
-    public BrepFace Face() { return Geometry() as BrepFace; }
+    /// <summary>The face referenced; for a brep of one face, that face.</summary>
+    public BrepFace Face() { return Geometry() as BrepFace ?? (Geometry() is Brep b && b.Faces.Count == 1 ? b.Faces[0] : null); }
     public Point Point() { return Geometry() as Point; }
     public PointCloud PointCloud() { return Geometry() as PointCloud; }
     public TextDot TextDot() { return Geometry() as TextDot; }
     public Mesh Mesh() { return Geometry() as Mesh; }
     public Geometry.TextEntity TextEntity() { return Geometry() as Geometry.TextEntity; }
     public Geometry.SubD SubD() { return Geometry() as Geometry.SubD; }
+    /// <summary>The SubD face referenced; null when the reference is not to a SubD face.</summary>
+    public Geometry.SubDFace SubDFace() { return m_component.ComponentIndexType == ComponentIndexType.SubdFace && m_object?.Geometry is Geometry.SubD subd ? subd.Faces.Find((uint)m_component.Index + 1) : null; }
     public Geometry.Hatch Hatch() { return Geometry() as Geometry.Hatch; }
     public Geometry.Light Light() { return Geometry() as Geometry.Light; }
     public Geometry.ClippingPlaneSurface ClippingPlaneSurface() { return Geometry() as Geometry.ClippingPlaneSurface; }
     public Geometry.Surface Surface() { return Geometry() as Geometry.Surface; }
     public Geometry.Extrusion Extrusion() { return Geometry() as Geometry.Extrusion; }
-    public Brep Brep() { return (m_object?.Geometry as Brep) ?? (Geometry() as Brep); }
+    public Brep Brep() { return (m_object?.Geometry as Brep) ?? (Geometry() as Brep) ?? (Geometry() as Geometry.Surface)?.ToBrep(); }
+    /// <summary>The surface picked (a brep's first face for a brep) and the parameters closest to the pick point (the middle of its domain when the pick has no point).</summary>
+    public Geometry.Surface SurfaceParameter(out double u, out double v)
+    {
+      var surface = (Geometry() as Geometry.Surface) ?? (Brep()?.Faces.Count > 0 ? Brep().Faces[0].UnderlyingSurface() : null);
+      u = v = RhinoMath.UnsetValue;
+      if (surface == null) return null;
+      if (!(m_point.IsValid && surface.ClosestPoint(m_point, out u, out v))) { u = surface.Domain(0).Mid; v = surface.Domain(1).Mid; }
+      return surface;
+    }
 
+    /// <summary>The view the object was picked in: the active view (picks are typed).</summary>
+    public Display.RhinoView SelectionView() { return m_doc?.Views.ActiveView; }
     /// <summary>The serial number of the layout detail the object was picked through; 0 when picked in a model view.</summary>
     public uint SelectionViewDetailSerialNumber() { return 0; }
     /// <summary>The curve picked and the parameter closest to the pick point (its start when the pick has no point).</summary>

@@ -13,7 +13,9 @@ namespace Rhino.DocObjects
     }
     public RhinoDoc Document { get; }
     public int HistoryVersion => m_record.Version;
-    public ReplayHistoryResult[] Results { get; }
+    public ReplayHistoryResult[] Results { get; private set; }
+    /// <summary>Takes the results in the given order (a command that reorders its results puts them back).</summary>
+    public void UpdateResultArray(ReplayHistoryResult[] results) { if (results != null) Results = results; }
     bool TryGet<T>(int id, out T value)
     {
       if (m_record.m_values.TryGetValue(id, out var o) && o is T t) { value = t; return true; }
@@ -23,6 +25,7 @@ namespace Rhino.DocObjects
     public bool TryGetInts(int id, out int[] values) { return TryGet(id, out values); }
     public bool TryGetBool(int id, out bool value) { return TryGet(id, out value); }
     public bool TryGetDouble(int id, out double value) { return TryGet(id, out value); }
+    public bool TryGetDoubles(int id, out double[] values) { return TryGet(id, out values); }
     public bool TryGetString(int id, out string value) { return TryGet(id, out value); }
     public bool TryGetGuid(int id, out Guid value) { return TryGet(id, out value); }
     public bool TryGetGuids(int id, out Guid[] values) { return TryGet(id, out values); }

@@ -66,6 +66,9 @@ namespace Rhino.DocObjects
     public bool HasHistoryRecord() { return m_history != null; }
     public bool DeleteHistoryRecord() { bool had = m_history != null; m_history = null; return had; }
     public bool SetHistory(HistoryRecord history) { if (history == null) return false; m_history = history; return true; }
+    /// <summary>A handle to the object, read back by the host's native calls.</summary>
+    internal IntPtr ConstPointer() { return Runtime.Interop.RhinoObjectConstPointer(this); }
+    internal IntPtr NonConstPointer_I_KnowWhatImDoing() { return Runtime.Interop.RhinoObjectConstPointer(this); }
     /// <summary>The ids of the objects the history record was made from (the objects its slots refer to).</summary>
     public Guid[] HistoryParents()
     {
@@ -328,6 +331,12 @@ namespace Rhino.DocObjects
       frame.Plane = plane;
       return true;
     }
+    /// <summary>The render material of the object (the stand-in keeps one for the front, the back and every sub-object).</summary>
+    public Render.RenderMaterial GetRenderMaterial(bool frontMaterial) { return RenderMaterial; }
+    public Render.RenderMaterial GetRenderMaterial(ComponentIndex componentIndex) { return RenderMaterial; }
+    /// <summary>Sub-objects (faces) with materials of their own: the stand-in keeps none.</summary>
+    public bool HasSubobjectMaterials => false;
+    public ComponentIndex[] SubobjectMaterialComponents => new ComponentIndex[0];
     /// <summary>The document material the object is drawn with (from the object or its layer), or a default one.</summary>
     public Material GetMaterial(bool frontMaterial)
     {

@@ -14,6 +14,13 @@ namespace Rhino.DocObjects
     WordBreak = 6,
     MajorCellBreak = 7,
     MinorCellBreak = 8,
-    NextRowOffset = 9
+    NextRowOffset = 9,
+    // line breaks, tabs and list markup of edited text
+    LineBreak = NewLine,
+    Tab = 10,
+    BulletList = 11,
+    NumberedList = 12,
+    IncreaseListIndent = 13,
+    DecreaseListIndent = 14
   }
 }

@@ -42,5 +42,38 @@ namespace Rhino.FileIO
       return refs;
     }
     public bool ReadErrorOccured => false;
+
+    // The chunks of a model file (see File3dmChunks): the ends of the chunks begun and not yet ended.
+    readonly System.Collections.Generic.Stack<long> m_chunk_ends = new System.Collections.Generic.Stack<long>();
+    public ulong CurrentPosition => (ulong)m_reader.BaseStream.Position;
+    public bool SeekFromStart(ulong bytesFromStart)
+    {
+      if (bytesFromStart > (ulong)m_reader.BaseStream.Length) return false;
+      m_reader.BaseStream.Position = (long)bytesFromStart;
+      m_chunk_ends.Clear();
+      return true;
+    }
+    /// <summary>True at the end of the chunk begun last, or of the file outside any chunk.</summary>
+    public bool AtEnd() { return m_reader.BaseStream.Position >= (m_chunk_ends.Count > 0 ? m_chunk_ends.Peek() : m_reader.BaseStream.Length); }
+    /// <summary>Reads the start of a model file: its version and comment.</summary>
+    public bool Read3dmStartSection(out int version, out string comment) { m_chunk_ends.Clear(); return File3dmChunks.ReadStart(m_reader, out version, out comment); }
+    /// <summary>Reads a chunk's type code and length and enters it.</summary>
+    public bool BeginRead3dmChunk(out uint typeCode, out long value)
+    {
+      long start = m_reader.BaseStream.Position;
+      if (!File3dmChunks.ReadHeader(m_reader, out typeCode, out value)) { m_reader.BaseStream.Position = start; return false; }
+      m_chunk_ends.Push(m_reader.BaseStream.Position + value);
+      return true;
+    }
+    /// <summary>Leaves the chunk begun last: the reader goes to its end.</summary>
+    public bool EndRead3dmChunk(bool suppressPartiallyReadChunkWarning)
+    {
+      if (m_chunk_ends.Count == 0) return false;
+      m_reader.BaseStream.Position = m_chunk_ends.Pop();
+      return true;
+    }
+    /// <summary>Prints the chunk at the reader's place with the chunks inside it, and goes past it; its type code, or 0
+    /// when there is no chunk there.</summary>
+    public int Dump3dmChunk(TextLog log, int recursionDepth) { return (int)File3dmChunks.Dump(m_reader, log); }
   }
 }

@@ -13,8 +13,9 @@ namespace Rhino.FileIO
     public enum ExportPolylineMode { Polylines = 0, Lines = 1, Polylines3d = 2, Splines = 3 }
     public enum ExportSplineMode { Splines = 0, Lines = 1, Polylines = 2, Polylines3d = 3 }
     public enum ExportPolycurveMode { Polylines = 0, ExactLines = 1, Polybulges = 2, Polylines3d = 3, Splines = 4 }
-    public enum ExportSurfaceMode { Solids = 0, Curves = 1, Mesh = 2 }
-    public enum ExportMeshMode { Meshes = 0, Faces = 1 }
+    public enum ExportSurfaceMode { Solids = 0, Curves = 1, Mesh = 2, As3DFace = 3 }
+    public enum ExportMeshMode { Meshes = 0, Faces = 1, AsGroupOfFaces = 2 }
+    public enum FlattenMode { Never = 0, Always = 1 }
 
     public AutocadVersion Version { get; set; } = AutocadVersion.Acad2018;
     public ColorMethodType ColorMethod { get; set; } = ColorMethodType.RGB;
@@ -26,6 +27,7 @@ namespace Rhino.FileIO
     public ExportPolycurveMode ExportPolycurvesAs { get; set; } = ExportPolycurveMode.Polylines;
     public ExportSurfaceMode ExportSurfacesAs { get; set; } = ExportSurfaceMode.Solids;
     public ExportMeshMode ExportMeshesAs { get; set; } = ExportMeshMode.Meshes;
+    public FlattenMode Flatten { get; set; } = FlattenMode.Never;
 
     public ArchivableDictionary ToDictionary() { return WriteOptionsDictionary.From(this); }
   }

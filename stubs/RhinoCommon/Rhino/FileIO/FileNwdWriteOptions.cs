@@ -6,6 +6,7 @@ namespace Rhino.FileIO
   public class FileNwdWriteOptions
   {
     public NavisWorksVersion Version { get; set; } = NavisWorksVersion.v2;
+    public Geometry.MeshingParameters MeshingParameters { get; set; } = Geometry.MeshingParameters.Default;
 
     public ArchivableDictionary ToDictionary() { return WriteOptionsDictionary.From(this); }
   }

@@ -11,14 +11,28 @@ namespace Rhino.FileIO
     public static WriteFileResult Write(string filename, RhinoDoc doc, FileObjWriteOptions options)
     {
       if (string.IsNullOrEmpty(filename) || doc == null) return WriteFileResult.Failure;
+      return Write(filename, DocumentMeshes.Collect(doc, null), options);
+    }
+    /// <summary>Writes the meshes themselves (no object or layer names).</summary>
+    public static WriteFileResult Write(string filename, Geometry.Mesh[] meshes, FileObjWriteOptions options)
+    {
+      if (string.IsNullOrEmpty(filename) || meshes == null) return WriteFileResult.Failure;
+      var list = new System.Collections.Generic.List<(Geometry.Mesh, string, string)>();
+      foreach (var m in meshes) if (m != null) list.Add((m, null, null));
+      return Write(filename, list, options);
+    }
+    static WriteFileResult Write(string filename, System.Collections.Generic.List<(Geometry.Mesh Mesh, string Name, string Layer)> items, FileObjWriteOptions options)
+    {
       options = options ?? new FileObjWriteOptions();
+      // With Z mapped to Y, the model's (x, y, z) is written as (x, z, -y).
+      System.Func<double, double, double, (double, double, double)> axes = (x, y, z) => options.MapZtoY ? (x, z, -y) : (x, y, z);
       string eol = options.EolType == FileObjWriteOptions.AsciiEol.Lf ? "\n" : options.EolType == FileObjWriteOptions.AsciiEol.Cr ? "\r" : "\r\n";
       var ci = CultureInfo.InvariantCulture;
 
       var text = new StringBuilder();
       text.Append("# OBJ written by the host stand-in").Append(eol);
       int vertexBase = 1, uvBase = 1, normalBase = 1;
-      foreach (var (mesh, name, layer) in DocumentMeshes.Collect(doc, null))
+      foreach (var (mesh, name, layer) in items)
       {
         if (options.ExportGroupNameLayerNames == FileObjWriteOptions.ObjGroupNames.LayerAsGroup && !string.IsNullOrEmpty(layer))
           text.Append("g ").Append(layer).Append(eol);
@@ -27,8 +41,8 @@ namespace Rhino.FileIO
 
         for (int i = 0; i < mesh.Vertices.Count; i++)
         {
-          var v = mesh.Vertices[i];
-          text.Append(string.Format(ci, "v {0} {1} {2}", v.X, v.Y, v.Z)).Append(eol);
+          var v = axes(mesh.Vertices[i].X, mesh.Vertices[i].Y, mesh.Vertices[i].Z);
+          text.Append(string.Format(ci, "v {0} {1} {2}", v.Item1, v.Item2, v.Item3)).Append(eol);
         }
         bool uvs = options.ExportVcs && mesh.TextureCoordinates.Count == mesh.Vertices.Count;
         if (uvs)
@@ -41,8 +55,8 @@ namespace Rhino.FileIO
         if (normals)
           for (int i = 0; i < mesh.Normals.Count; i++)
           {
-            var n = mesh.Normals[i];
-            text.Append(string.Format(ci, "vn {0} {1} {2}", n.X, n.Y, n.Z)).Append(eol);
+            var n = axes(mesh.Normals[i].X, mesh.Normals[i].Y, mesh.Normals[i].Z);
+            text.Append(string.Format(ci, "vn {0} {1} {2}", n.Item1, n.Item2, n.Item3)).Append(eol);
           }
 
         for (int f = 0; f < mesh.Faces.Count; f++)

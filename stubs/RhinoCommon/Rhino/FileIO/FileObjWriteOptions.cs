@@ -29,6 +29,8 @@ namespace Rhino.FileIO
     public ObjObjectNames ExportObjectNames { get; set; } = ObjObjectNames.NoObjectNames;
     public ObjGroupNames ExportGroupNameLayerNames { get; set; } = ObjGroupNames.NoGroups;
     public bool SortObjGroups { get; set; }
+    /// <summary>Writes the model's Z axis as the file's Y axis (for programs whose up axis is Y).</summary>
+    public bool MapZtoY { get; set; }
 
     public ArchivableDictionary ToDictionary() { return WriteOptionsDictionary.From(this); }
   }

@@ -5,6 +5,7 @@ namespace Rhino.FileIO
   {
     v1 = 1,
     v2 = 2,
-    v3 = 3
+    v3 = 3,
+    V16 = 16
   }
 }

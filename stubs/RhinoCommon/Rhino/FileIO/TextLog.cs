@@ -25,6 +25,8 @@ namespace Rhino.FileIO
     public void Print(string format, params object[] args) { Print(string.Format(format, args)); }
     public void PrintWrappedText(string text, int lineLength) { Print(text); }
     public override string ToString() { return m_text.ToString(); }
+    /// <summary>Clears the text printed so far.</summary>
+    public void ResetString() { m_text.Clear(); m_line_start = true; }
     public void Dispose() { }
   }
 }

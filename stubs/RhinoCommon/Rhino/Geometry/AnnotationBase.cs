@@ -118,13 +118,14 @@ namespace Rhino.Geometry
       m_text = m_text.Substring(0, start) + (replaceString ?? string.Empty) + m_text.Substring(end + 1);
       return true;
     }
-    /// <summary>Sets the text from runs: string and field runs give their text, new lines and paragraphs a line break.</summary>
+    /// <summary>Sets the text from runs: string and field runs give their text, new lines and paragraphs a line break, tabs a tab; list markup gives no text.</summary>
     public void SetTextRuns(System.Collections.Generic.IEnumerable<DocObjects.TextRun> runs)
     {
       var sb = new StringBuilder();
       foreach (var run in runs ?? new DocObjects.TextRun[0])
       {
         if (run.RunType == DocObjects.TextRunType.NewLine || run.RunType == DocObjects.TextRunType.Paragraph) sb.Append('\n');
+        else if (run.RunType == DocObjects.TextRunType.Tab) sb.Append('\t');
         else if (run.RunType == DocObjects.TextRunType.String || run.RunType == DocObjects.TextRunType.Field) sb.Append(run.Text);
       }
       m_text = sb.ToString();

@@ -115,6 +115,26 @@ namespace Rhino.Geometry
       return inside;
     }
     public Collections.BrepFaceList Faces => new Collections.BrepFaceList(this);
+    /// <summary>Surfaces added to the brep, and the faces given one of them as their surface.</summary>
+    internal List<Surface> m_surfaces = new List<Surface>();
+    internal Dictionary<int, Surface> m_face_surfaces = new Dictionary<int, Surface>();
+    /// <summary>The faces turned over (BrepFace.OrientationIsReversed).</summary>
+    internal HashSet<int> m_reversed_faces = new HashSet<int>();
+    /// <summary>Adds a surface a face can take (BrepFace.ChangeSurface); its index.</summary>
+    public int AddSurface(Surface surface) { if (surface == null) return -1; m_surfaces.Add(surface); return m_surfaces.Count - 1; }
+    /// <summary>Drops the added surfaces no face uses.</summary>
+    public bool Compact() { m_surfaces.RemoveAll(x => !m_face_surfaces.ContainsValue(x)); return true; }
+    /// <summary>Moves the corners of different faces lying within the tolerance together; the number of edges that became shared.</summary>
+    public int JoinNakedEdges(double tolerance)
+    {
+      int before = EdgeLines().Count(e => EdgeUseCount(e) == 2);
+      for (int f = 0; f < m_faces.Count; f++)
+        for (int i = 0; i < m_faces[f].Count; i++)
+          for (int g = 0; g < f; g++)
+            foreach (var q in m_faces[g])
+              if (q.DistanceTo(m_faces[f][i]) <= tolerance) { m_faces[f][i] = q; break; }
+      return EdgeLines().Count(e => EdgeUseCount(e) == 2) - before;
+    }
     internal Dictionary<int, System.Drawing.Color> m_face_colors = new Dictionary<int, System.Drawing.Color>();
     /// <summary>Outward when the divergence volume is positive, inward when negative, none for open breps.</summary>
     public BrepSolidOrientation SolidOrientation
@@ -188,7 +208,7 @@ namespace Rhino.Geometry
     public Collections.BrepTrimList Trims => new Collections.BrepTrimList(this);
     public Collections.BrepVertexList Vertices => new Collections.BrepVertexList(this);
     /// <summary>One outer loop per face (faces have no holes here).</summary>
-    public Collections.BrepLoopList Loops => new Collections.BrepLoopList(Faces.Select(f => f.OuterLoop));
+    public Collections.BrepLoopList Loops => new Collections.BrepLoopList(Faces.SelectMany(f => f.Loops));
     public IList<Curve> Curves3D => EdgeLines().Select(l => (Curve)new LineCurve(l)).ToList();
     public IList<Surface> Surfaces => Faces.Select(f => f.UnderlyingSurface()).ToList();
     /// <summary>Valid when every face has at least three corners and no edge is shared by more than two faces.</summary>

@@ -44,7 +44,17 @@ namespace Rhino.Geometry
       if (mesh == null) d.Remove((m_index, meshType)); else d[(m_index, meshType)] = mesh;
       return true;
     }
-    public bool OrientationIsReversed => false;
+    /// <summary>True when the face's normal is turned against its corners' order as given; setting it turns the face over.</summary>
+    public bool OrientationIsReversed
+    {
+      get => m_brep.m_reversed_faces.Contains(m_index);
+      set
+      {
+        if (value == OrientationIsReversed) return;
+        m_brep.m_faces[m_index].Reverse();
+        if (value) m_brep.m_reversed_faces.Add(m_index); else m_brep.m_reversed_faces.Remove(m_index);
+      }
+    }
     public override DocObjects.ObjectType ObjectType => DocObjects.ObjectType.Surface;
     /// <summary>The part of the face inside the (u, v) rectangle, as the face of a new brep; null when nothing is left.</summary>
     public Surface Trim(Interval u, Interval v)
@@ -83,6 +93,14 @@ namespace Rhino.Geometry
       return new Interval(values.Min(), values.Max());
     }
     internal override Point3d Evaluate(double u, double v) { return FacePlane.PointAt(u, v); }
+    /// <summary>The parameters of the closest point: the point's own in the face's plane, held to the domain.</summary>
+    public new bool ClosestPoint(Point3d testPoint, out double u, out double v)
+    {
+      FacePlane.ClosestParameter(testPoint, out u, out v);
+      Interval du = Domain(0), dv = Domain(1);
+      u = Math.Max(du.Min, Math.Min(du.Max, u)); v = Math.Max(dv.Min, Math.Min(dv.Max, v));
+      return true;
+    }
     public override Vector3d NormalAt(double u, double v) { var n = Brep.PolygonNormal(Loop); n.Unitize(); return n; }
     public override bool TryGetPlane(out Plane plane, double tolerance) { var p = FacePlane; plane = p; return p.IsValid && Loop.All(q => Math.Abs(p.DistanceTo(q)) <= Math.Max(tolerance, RhinoMath.SqrtEpsilon)); }
     internal override IEnumerable<Point3d> DefiningPoints() { return Loop; }
@@ -113,11 +131,95 @@ namespace Rhino.Geometry
     /// <summary>The face's surface already spans just its polygon.</summary>
     public bool ShrinkSurfaceToEdge() { return true; }
     public bool IsSurface => true;
-    public Surface UnderlyingSurface() { var p = FacePlane; return new PlaneSurface(p, Domain(0), Domain(1)); }
+    /// <summary>The surface set with ChangeSurface, else the plane surface over the rectangle that holds the face.</summary>
+    public Surface UnderlyingSurface()
+    {
+      if (m_brep.m_face_surfaces.TryGetValue(m_index, out var surface)) return surface;
+      var p = FacePlane; return new PlaneSurface(p, Domain(0), Domain(1));
+    }
+    public override NurbsSurface ToNurbsSurface() { return UnderlyingSurface().ToNurbsSurface(); }
+    /// <summary>Makes the brep's surface at the index (Brep.AddSurface) the face's surface.</summary>
+    public bool ChangeSurface(int surfaceIndex)
+    {
+      if (surfaceIndex < 0 || surfaceIndex >= m_brep.m_surfaces.Count) return false;
+      m_brep.m_face_surfaces[m_index] = m_brep.m_surfaces[surfaceIndex];
+      return true;
+    }
+    /// <summary>
+    /// A brep of the face's surface refit so the edge (a trimmed edge running across the surface) becomes
+    /// its side, with the degree and the added knots (0 to 1 along the edge); cut into Bezier faces when
+    /// asked. Null with the reason when the edge cannot be refit.
+    /// </summary>
+    public Brep RefitTrim(BrepEdge edge, IEnumerable<double> knots, int degree, bool bSplitIntoBeziers, double tolerance, ref Line deviation, ref RefitTrimFailure failure)
+    {
+      deviation = Line.Unset;
+      if (edge == null || Array.IndexOf(AdjacentEdges(), edge.EdgeIndex) < 0) { failure = RefitTrimFailure.EdgeDoesNotSpanSurface; return null; }
+      var refit = RefitTools.RefitTrim(this, edge, knots, degree, tolerance, ref deviation, ref failure, out int direction);
+      if (refit == null) return null;
+      var brep = new Brep();
+      foreach (var piece in bSplitIntoBeziers ? RefitTools.BezierPieces(refit, direction) : new List<NurbsSurface> { refit })
+        brep.Append(piece.ToBrep());
+      return brep;
+    }
+    /// <summary>
+    /// The face cut by the curves (each taken as the straight line between its ends, in the face's plane)
+    /// where a line crosses it from side to side; null when no curve cuts it.
+    /// </summary>
+    public Brep Split(IEnumerable<Curve> curves, double tolerance)
+    {
+      var plane = FacePlane;
+      var pieces = new List<List<Point3d>> { Loop.ToList() };
+      bool cut = false;
+      foreach (var curve in curves ?? new Curve[0])
+      {
+        if (curve == null) continue;
+        Point3d a = plane.ClosestPoint(curve.PointAtStart), b = plane.ClosestPoint(curve.PointAtEnd);
+        double length = a.DistanceTo(b);
+        if (length <= tolerance) continue;
+        var along = (b - a) / length;
+        var normal = Vector3d.CrossProduct(plane.ZAxis, along);
+        var next = new List<List<Point3d>>();
+        foreach (var poly in pieces)
+        {
+          var left = ClipPolygon(poly, p => (p - a) * normal);
+          var right = ClipPolygon(poly, p => -((p - a) * normal));
+          // the chord of the polygon on the line must lie within the curve's ends
+          var chord = left.Where(p => Math.Abs((p - a) * normal) <= tolerance).Select(p => (p - a) * along).ToList();
+          bool crosses = chord.Count >= 2 && chord.Min() >= -tolerance && chord.Max() <= length + tolerance;
+          if (crosses && left.Count >= 3 && right.Count >= 3 && Brep.PolygonNormal(left).Length > tolerance * tolerance && Brep.PolygonNormal(right).Length > tolerance * tolerance)
+          {
+            next.Add(left); next.Add(right); cut = true;
+          }
+          else next.Add(poly);
+        }
+        pieces = next;
+      }
+      return cut ? new Brep(pieces) : null;
+    }
+    static List<Point3d> ClipPolygon(List<Point3d> poly, Func<Point3d, double> inside)
+    {
+      var result = new List<Point3d>();
+      for (int i = 0; i < poly.Count; i++)
+      {
+        Point3d a = poly[i], b = poly[(i + 1) % poly.Count];
+        double da = inside(a), db = inside(b);
+        if (da >= 0) result.Add(a);
+        if ((da > 0 && db < 0) || (da < 0 && db > 0)) result.Add(a + (b - a) * (da / (da - db)));
+      }
+      return result;
+    }
+    /// <summary>The face moved the distance along its normal (a planar face offsets exactly), as the face of a new brep.</summary>
+    public Surface Offset(double offsetDistance, double tolerance)
+    {
+      var n = Brep.PolygonNormal(Loop);
+      if (!n.Unitize()) return null;
+      return new Brep(new[] { Loop.Select(q => q + n * offsetDistance) }).Faces[0];
+    }
     public Brep DuplicateFace(bool duplicateMeshes) { return new Brep(new[] { (IEnumerable<Point3d>)Loop.ToList() }); }
     public override Brep ToBrep() { return DuplicateFace(false); }
-    public BrepLoop OuterLoop => new BrepLoop(this, Loop, BrepLoopType.Outer);
-    public Collections.BrepLoopList Loops => new Collections.BrepLoopList(new[] { OuterLoop });
+    public BrepLoop OuterLoop => new BrepLoop(this, m_brep.OuterOf(m_index) ?? Loop, BrepLoopType.Outer);
+    /// <summary>The outer loop, then the loops of the face's holes.</summary>
+    public Collections.BrepLoopList Loops => new Collections.BrepLoopList(new[] { OuterLoop }.Concat(m_brep.HolesOf(m_index).Select(h => new BrepLoop(this, h, BrepLoopType.Inner))));
     public System.Drawing.Color PerFaceColor
     {
       get { return m_brep.m_face_colors.TryGetValue(m_index, out var c) ? c : System.Drawing.Color.Empty; }

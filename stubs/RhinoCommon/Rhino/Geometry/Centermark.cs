@@ -18,7 +18,20 @@ namespace Rhino.Geometry
       Radius = radius;
     }
 
+    /// <summary>A centre mark at the centre of curvature of the curve at t, with the radius of curvature.</summary>
+    public Centermark(Plane plane, Curve curve, double t)
+    {
+      var k = curve.CurvatureAt(t);
+      double length = k.Length;
+      var p = plane;
+      p.Origin = p.ClosestPoint(length > 0 ? curve.PointAt(t) + k / (length * length) : curve.PointAt(t));
+      Plane = p;
+      Radius = length > 0 ? 1.0 / length : double.PositiveInfinity;
+    }
+
     public override AnnotationType AnnotationType => AnnotationType.CenterMark;
+    public DocObjects.DimensionStyle.CenterMarkStyle CentermarkStyle { get { return DimensionStyle.CenterMarkType; } set { Override().CenterMarkType = value; } }
+    public double CentermarkSize { get { return DimensionStyle.CentermarkSize; } set { Override().CentermarkSize = value; } }
     public double Radius { get; set; }
     public Point2d CenterPoint => Point2d.Origin;
     public override double NumericValue => Radius;

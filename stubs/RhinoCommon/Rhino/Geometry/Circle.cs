@@ -24,6 +24,18 @@ namespace Rhino.Geometry
       m_plane = new Plane(c, point1 - c, Vector3d.CrossProduct(n, point1 - c));
       m_radius = c.DistanceTo(point1);
     }
+    /// <summary>The circle that starts at the point with the tangent there and passes through the second point.</summary>
+    public Circle(Point3d startPoint, Vector3d tangentAtP, Point3d pointOnCircle)
+    {
+      var d = pointOnCircle - startPoint;
+      var t = tangentAtP; t.Unitize();
+      var toward = d - (d * t) * t;
+      if (!toward.Unitize()) { m_plane = Plane.Unset; m_radius = 0; return; }
+      double r = (d * d) / (2 * (toward * d));
+      var c = startPoint + toward * r;
+      m_plane = new Plane(c, startPoint - c, t);
+      m_radius = r;
+    }
     public static Circle Unset => new Circle(Plane.Unset, RhinoMath.UnsetValue);
     /// <summary>The smallest circle in the world XY plane holding all the points (incremental construction), and the
     /// indices of the points on it (within the tolerance).</summary>

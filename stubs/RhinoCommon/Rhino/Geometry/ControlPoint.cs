@@ -11,6 +11,8 @@ namespace Rhino.Geometry
     public ControlPoint(double x, double y, double z, double weight) : this(new Point3d(x / weight, y / weight, z / weight), weight) { }
     public Point3d Location { get; set; }
     public double Weight { get; set; }
+    /// <summary>The homogeneous form: the location multiplied by the weight, and the weight.</summary>
+    internal Point4d m_vertex => new Point4d(Location.X * Weight, Location.Y * Weight, Location.Z * Weight, Weight);
     public double X => Location.X;
     public double Y => Location.Y;
     public double Z => Location.Z;

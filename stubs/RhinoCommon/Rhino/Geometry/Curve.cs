@@ -47,6 +47,15 @@ namespace Rhino.Geometry
     public Vector3d TangentAtEnd => TangentAt(Domain.T1);
 
     public virtual bool IsClosed => PointAtStart.DistanceTo(PointAtEnd) <= RhinoMath.ZeroTolerance;
+    /// <summary>The curve lengthened at the ends along its end segments; polyline-shaped curves only (null for others, and for closed curves).</summary>
+    public Curve Extend(CurveEnd side, double length, CurveExtensionStyle style)
+    {
+      if (IsClosed || length <= 0 || !TryGetPolyline(out Polyline pl) || pl.Count < 2) return null;
+      var points = new List<Point3d>(pl);
+      if (side == CurveEnd.Start || side == CurveEnd.Both) { var d = points[0] - points[1]; d.Unitize(); points[0] = points[0] + d * length; }
+      if (side == CurveEnd.End || side == CurveEnd.Both) { int n = points.Count - 1; var d = points[n] - points[n - 1]; d.Unitize(); points[n] = points[n] + d * length; }
+      return points.Count == 2 ? (Curve)new LineCurve(points[0], points[1]) : new PolylineCurve(points);
+    }
     public bool IsPeriodic => false;
     public bool IsValid2 => IsValid;
 
@@ -281,6 +290,15 @@ namespace Rhino.Geometry
     public virtual bool TryGetPolyline(out Polyline polyline) { polyline = null; return false; }
     public virtual bool IsArc() { return false; }
     public virtual bool TryGetArc(out Arc arc) { arc = new Arc(); return false; }
+    /// <summary>The ellipse a NURBS curve was made from (its copies keep it, a transform drops it), or a circle as an ellipse of equal radii.</summary>
+    internal Ellipse? SourceEllipse;
+    public bool TryGetEllipse(out Ellipse ellipse)
+    {
+      if (SourceEllipse is Ellipse e) { ellipse = e; return true; }
+      if (TryGetCircle(out Circle c)) { ellipse = new Ellipse(c.Plane, c.Radius, c.Radius); return true; }
+      ellipse = new Ellipse();
+      return false;
+    }
     public bool TryGetArc(out Arc arc, double tolerance) { return TryGetArc(out arc); }
     public bool IsCircle() { return TryGetArc(out Arc a) && a.IsCircle; }
     public bool TryGetCircle(out Circle circle)
@@ -434,6 +452,27 @@ namespace Rhino.Geometry
       return outputs.Select(p =>
       {
         var pl = new Polyline(p.Select(q => plane.PointAt(q.x, q.y)));
+        pl.Add(pl[0]);
+        return (Curve)new PolylineCurve(pl);
+      }).ToArray();
+    }
+    /// <summary>
+    /// The outlines of the region of the first closed planar curve that the second does not cover (outer outlines and
+    /// the outlines of holes, as polylines within the tolerance); empty when the curves are not closed and coplanar.
+    /// </summary>
+    public static Curve[] CreateBooleanDifference(Curve curveA, Curve curveB, double tolerance)
+    {
+      if (curveA == null || curveB == null || !curveA.IsClosed || !curveB.IsClosed || !curveA.TryGetPlane(out Plane plane, tolerance)) return new Curve[0];
+      if (!curveB.TryGetPlane(out Plane p, tolerance) || Math.Abs(plane.DistanceTo(p.Origin)) > tolerance || Math.Abs(Math.Abs(p.ZAxis * plane.ZAxis) - 1) > RhinoMath.SqrtEpsilon) return new Curve[0];
+      var a = curveA.PlanePolygon(plane, tolerance);
+      var b = curveB.PlanePolygon(plane, tolerance);
+      if (Clipper2Lib.Clipper.Area(a) < 0) a.Reverse();
+      if (Clipper2Lib.Clipper.Area(b) < 0) b.Reverse();
+      int digits = Math.Max(0, Math.Min(8, (int)Math.Ceiling(-Math.Log10(Math.Max(tolerance, 1e-8))) + 1));
+      var result = Clipper2Lib.Clipper.Difference(new Clipper2Lib.PathsD { a }, new Clipper2Lib.PathsD { b }, Clipper2Lib.FillRule.NonZero, digits);
+      return result.Where(q => q.Count >= 3).Select(q =>
+      {
+        var pl = new Polyline(q.Select(r => plane.PointAt(r.x, r.y)));
         pl.Add(pl[0]);
         return (Curve)new PolylineCurve(pl);
       }).ToArray();
@@ -732,6 +771,12 @@ namespace Rhino.Geometry
     public bool ChangeDomain(Interval domain) { return SetDomain(domain); }
     internal virtual bool SetDomain(Interval domain) { Domain = domain; return true; }
 
+    /// <summary>A curve of the degree through points spaced evenly along this one (eight spans a degree); null when the curve has no length.</summary>
+    public Curve Fit(int degree, double fitTolerance, double angleTolerance)
+    {
+      var t = DivideByCount(8 * Math.Max(1, degree), true);
+      return t == null ? null : CreateInterpolatedCurve(t.Select(PointAt), degree, CurveKnotStyle.Chord);
+    }
     public static Curve CreateControlPointCurve(IEnumerable<Point3d> points, int degree) { return NurbsCurve.CreateFromPoints(points, degree); }
     public static Curve CreateControlPointCurve(IEnumerable<Point3d> points) { return CreateControlPointCurve(points, 3); }
 

@@ -15,6 +15,7 @@ namespace Rhino.Geometry
     public double Radius1 { get { return m_r1; } set { m_r1 = value; } }
     public double Radius2 { get { return m_r2; } set { m_r2 = value; } }
     public bool IsValid => m_plane.IsValid && m_r1 > 0 && m_r2 > 0;
+    public Point3d Center => m_plane.Origin;
 
     public Point3d PointAt(double t) { return m_plane.PointAt(m_r1 * Math.Cos(t), m_r2 * Math.Sin(t)); }
 
@@ -24,7 +25,9 @@ namespace Rhino.Geometry
       var pts = new Polyline();
       const int n = 64;
       for (int i = 0; i <= n; i++) pts.Add(PointAt(2 * Math.PI * i / n));
-      return pts.ToNurbsCurve();
+      var curve = pts.ToNurbsCurve();
+      curve.SourceEllipse = this;
+      return curve;
     }
   }
 }

@@ -16,6 +16,8 @@ namespace Rhino.Geometry
     internal virtual IEnumerable<Point3d> DefiningPoints() { yield break; }
     internal virtual void ApplyTransform(Transform xform) { }
     internal virtual GeometryBase DuplicateShallowCopy() { return (GeometryBase)MemberwiseClone(); }
+    /// <summary>The geometry's "native pointer": a handle to it (see Runtime.Interop).</summary>
+    internal IntPtr ConstPointer() { return Runtime.Interop.NativeGeometryConstPointer(this); }
 
     public virtual bool Transform(Transform xform)
     {
@@ -65,6 +67,8 @@ namespace Rhino.Geometry
       if (first == null || second == null || first.GetType() != second.GetType()) return false;
       return System.Linq.Enumerable.SequenceEqual(first.DefiningPoints(), second.DefiningPoints());
     }
+    /// <summary>True when both are the one same piece of geometry.</summary>
+    public static bool GeometryReferenceEquals(GeometryBase first, GeometryBase second) { return ReferenceEquals(first, second); }
     public virtual bool HasBrepForm => false;
     public bool IsDeformable => true;
     public bool MakeDeformable() { return true; }

@@ -23,6 +23,7 @@ namespace Rhino.Geometry
     public Curve Curve => m_points.Length < 2 ? null : new PolylineCurve(Points3D);
     public DocObjects.DimensionStyle.ArrowType LeaderArrowType { get { return DimensionStyle.LeaderArrowType; } }
     public bool LeaderHasLanding => DimensionStyle.LeaderHasLanding;
+    public DocObjects.DimensionStyle.LeaderCurveStyle LeaderCurveStyle { get { return DimensionStyle.LeaderCurveType; } set { Override().LeaderCurveType = value; } }
 
     public static Leader Create(string text, Plane plane, DimensionStyle dimstyle, Point3d[] points)
     {

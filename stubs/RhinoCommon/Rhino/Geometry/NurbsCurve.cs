@@ -30,6 +30,7 @@ namespace Rhino.Geometry
     public NurbsCurve(NurbsCurve other)
     {
       m_order = other.m_order; m_cv = (Point4d[])other.m_cv.Clone(); m_knots = (double[])other.m_knots.Clone();
+      SourceEllipse = other.SourceEllipse;
     }
 
     public int Order => m_order;
@@ -112,6 +113,7 @@ namespace Rhino.Geometry
     public override NurbsCurve ToNurbsCurve() { return new NurbsCurve(this); }
     internal override void ApplyTransform(Transform xform)
     {
+      SourceEllipse = null;
       for (int i = 0; i < m_cv.Length; i++)
       {
         double w = m_cv[i].W;

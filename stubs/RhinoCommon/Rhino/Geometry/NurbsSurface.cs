@@ -2,6 +2,7 @@
 // by de Boor's algorithm in each direction.
 using System;
 using System.Collections.Generic;
+using System.Linq;
 
 namespace Rhino.Geometry
 {
@@ -101,6 +102,57 @@ namespace Rhino.Geometry
         }
       return d[p];
     }
+    /// <summary>The distinct knot values inside the domain, from its start to its end.</summary>
+    public override double[] GetSpanVector(int direction)
+    {
+      var d = Domain(direction);
+      var values = new List<double> { d.T0 };
+      foreach (double k in direction == 0 ? m_knots_u : m_knots_v) if (k > values[values.Count - 1] && k <= d.T1) values.Add(k);
+      return values.ToArray();
+    }
+    public bool IncreaseDegreeU(int desiredDegree) { return IncreaseDegree(0, desiredDegree); }
+    public bool IncreaseDegreeV(int desiredDegree) { return IncreaseDegree(1, desiredDegree); }
+    /// <summary>
+    /// Raises the degree in the direction: each interior knot gains as many copies as the degree rises,
+    /// so the surface keeps its shape; the new control points come from interpolating it at the new
+    /// Greville points (in homogeneous form, so weights carry over).
+    /// </summary>
+    bool IncreaseDegree(int direction, int desiredDegree)
+    {
+      int degree = Degree(direction);
+      if (desiredDegree < degree) return false;
+      if (desiredDegree == degree) return true;
+      int rise = desiredDegree - degree;
+      var knots = direction == 0 ? m_knots_u : m_knots_v;
+      int order = degree + 1;
+      var interior = new List<double>();
+      var d = Domain(direction);
+      foreach (double k in knots) if (k > d.T0 && k < d.T1) interior.Add(k);
+      foreach (double k in BSplineFit.InteriorValues(knots, order).ToList()) for (int i = 0; i < rise; i++) interior.Add(k);
+      var newKnots = BSplineFit.ClampedKnots(desiredDegree + 1, d, interior);
+      var copy = (NurbsSurface)Duplicate();
+      var fitted = direction == 0
+        ? BSplineFit.FitSurface((u, v) => copy.EvaluateHomogeneous(u, v), desiredDegree + 1, newKnots, m_order_v, m_knots_v)
+        : BSplineFit.FitSurface((u, v) => copy.EvaluateHomogeneous(u, v), m_order_u, m_knots_u, desiredDegree + 1, newKnots);
+      m_order_u = fitted.m_order_u; m_order_v = fitted.m_order_v;
+      m_knots_u = fitted.m_knots_u; m_knots_v = fitted.m_knots_v; m_cv = fitted.m_cv;
+      return true;
+    }
+    /// <summary>The weighted point (x*w, y*w, z*w, w) at (u, v).</summary>
+    internal Point4d EvaluateHomogeneous(double u, double v)
+    {
+      var du = Domain(0); var dv = Domain(1);
+      u = Math.Max(du.Min, Math.Min(du.Max, u)); v = Math.Max(dv.Min, Math.Min(dv.Max, v));
+      int nu = PointCountU, nv = PointCountV;
+      var column = new Point4d[nu];
+      var row = new Point4d[nv];
+      for (int i = 0; i < nu; i++)
+      {
+        for (int j = 0; j < nv; j++) row[j] = m_cv[i, j];
+        column[i] = DeBoor(row, m_knots_v, m_order_v, v);
+      }
+      return DeBoor(column, m_knots_u, m_order_u, u);
+    }
     internal override Point3d Evaluate(double u, double v)
     {
       var du = Domain(0); var dv = Domain(1);
@@ -145,7 +197,10 @@ namespace Rhino.Geometry
     public override Brep ToBrep()
     {
       Interval u = Domain(0), v = Domain(1);
-      return new Brep(new[] { new[] { Evaluate(u.T0, v.T0), Evaluate(u.T1, v.T0), Evaluate(u.T1, v.T1), Evaluate(u.T0, v.T1) } });
+      var brep = new Brep(new[] { new[] { Evaluate(u.T0, v.T0), Evaluate(u.T1, v.T0), Evaluate(u.T1, v.T1), Evaluate(u.T0, v.T1) } });
+      // The face keeps the surface itself as its underlying surface.
+      brep.m_face_surfaces[0] = this;
+      return brep;
     }
 
     public static NurbsSurface CreateFromSphere(Sphere sphere)

@@ -34,6 +34,13 @@ namespace Rhino.Geometry
       if (dimStyle != null) dim.DimensionStyleId = dimStyle.Id;
       return dim;
     }
+    /// <summary>Sets the plane, direction, points and kink offsets as Create makes them.</summary>
+    public bool AdjustFromPoints(Plane plane, MeasuredDirection direction, Point3d basepoint, Point3d defpoint, Point3d leaderpoint, double kinkoffset1, double kinkoffset2)
+    {
+      var dim = Create(null, plane, direction, basepoint, defpoint, leaderpoint, kinkoffset1, kinkoffset2);
+      Plane = dim.Plane; Direction = dim.Direction; DefPoint = dim.DefPoint; LeaderPoint = dim.LeaderPoint; KinkOffset1 = dim.KinkOffset1; KinkOffset2 = dim.KinkOffset2;
+      return true;
+    }
     public bool Get3dPoints(out Point3d basepoint, out Point3d defpoint, out Point3d leaderpoint, out Point3d kinkpoint1, out Point3d kinkpoint2)
     {
       var p = Plane;

@@ -7,6 +7,11 @@ namespace Rhino.Geometry
   public struct Point2d : IEquatable<Point2d>, Rhino.IEpsilonComparable<Point2d>
   {
     public double X, Y;
+    public double this[int index]
+    {
+      get { return index == 0 ? X : index == 1 ? Y : throw new IndexOutOfRangeException(); }
+      set { if (index == 0) X = value; else if (index == 1) Y = value; else throw new IndexOutOfRangeException(); }
+    }
     public Point2d(double x, double y) { X = x; Y = y; }
     public Point2d(Point3d point) { X = point.X; Y = point.Y; }
     public static Point2d Origin => new Point2d(0, 0);

@@ -29,6 +29,21 @@ namespace Rhino.Geometry
     public bool Append(Curve curve) { if (curve == null) return false; m_segments.Add(curve.DuplicateCurve()); return true; }
     public bool Append(Line line) { return Append(new LineCurve(line)); }
     public bool Append(Arc arc) { return Append(new ArcCurve(arc)); }
+    /// <summary>Adds the curve as the last segment even where it does not start at the end.</summary>
+    public bool AppendSegment(Curve curve) { return Append(curve); }
+    /// <summary>The segment holding the poly curve parameter (segment i spans [i, i+1]); -1 outside.</summary>
+    public int SegmentIndex(double polycurveParameter)
+    {
+      if (m_segments.Count == 0 || polycurveParameter < 0 || polycurveParameter > m_segments.Count) return -1;
+      return Math.Min(m_segments.Count - 1, (int)Math.Floor(polycurveParameter));
+    }
+    /// <summary>The segment's own parameter at the poly curve parameter.</summary>
+    public double SegmentCurveParameter(double polycurveParameter)
+    {
+      int i = SegmentIndex(polycurveParameter);
+      if (i < 0) return RhinoMath.UnsetValue;
+      return m_segments[i].Domain.ParameterAt(polycurveParameter - i);
+    }
     internal bool Prepend(Curve curve) { if (curve == null) return false; m_segments.Insert(0, curve.DuplicateCurve()); return true; }
     public Curve[] Explode() { return m_segments.Select(s => s.DuplicateCurve()).ToArray(); }
     public override bool IsValid => base.IsValid && m_segments.Count > 0;

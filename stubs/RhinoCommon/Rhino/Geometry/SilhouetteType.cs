@@ -4,6 +4,9 @@ namespace Rhino.Geometry
   public enum SilhouetteType
   {
     None = 0, Projecting = 1, TangentProjects = 2, Tangent = 4, Crease = 8, Boundary = 16, NonManifold = 32, SectionCut = 64, MiscellaneousFeature = 128, DraftCurve = 256,
-    CreaseHidden = 512, TangentHidden = 1024, Seam = 2048, Section = 4096
+    CreaseHidden = 512, TangentHidden = 1024, Seam = 2048, Section = 4096,
+    /// <summary>The outline: where the surface turns away from the view, and its open edges.</summary>
+    TypeSilhouetteOuter = Tangent | Boundary,
+    TypeCrease = Crease
   }
 }

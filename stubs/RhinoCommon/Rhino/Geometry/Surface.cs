@@ -81,6 +81,10 @@ namespace Rhino.Geometry
     public bool IsSolid => IsClosed(0) && IsClosed(1);
     /// <summary>The number of spans in the direction: one for a surface without knots.</summary>
     public virtual int SpanCount(int direction) { return 1; }
+    /// <summary>The span boundaries in the direction (SpanCount + 1 values): the domain's ends for a surface without knots.</summary>
+    public virtual double[] GetSpanVector(int direction) { var d = Domain(direction); return new[] { d.T0, d.T1 }; }
+    /// <summary>The degree in the direction, of the NURBS form (1 where there is none).</summary>
+    public int Degree(int direction) { return ToNurbsSurface()?.Degree(direction) ?? 1; }
     /// <summary>True when the side (0 south, 1 east, 2 north, 3 west) collapses to a point.</summary>
     public bool IsSingular(int side)
     {

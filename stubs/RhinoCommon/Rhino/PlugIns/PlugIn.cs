@@ -33,6 +33,9 @@ namespace Rhino.PlugIns
 
     public virtual PlugInLoadTime LoadTime => PlugInLoadTime.WhenNeeded;
     /// <summary>The settings of one of this plug-in's commands.</summary>
+    PersistentSettings m_window_position_settings;
+    /// <summary>Where the plug-in's windows were last placed (a child a window), kept apart from its other settings.</summary>
+    public PersistentSettings WindowPositionSettings => m_window_position_settings ?? (m_window_position_settings = new PersistentSettings());
     public PersistentSettings CommandSettings(string englishCommandName) { return Settings.AddChild(englishCommandName); }
 
     protected virtual LoadReturnCode OnLoad(ref string errorMessage) { return LoadReturnCode.Success; }
@@ -169,6 +172,9 @@ namespace Rhino.PlugIns
       return info == null ? new string[0] : info.CommandNames;
     }
     public static PersistentSettings GetPluginSettings(Guid plugInId, bool load) { return plugInId == RhinoApp.CurrentRhinoId ? PersistentSettings.RhinoAppSettings : PersistentSettings.FromPlugInId(plugInId); }
+    public static PersistentSettings GetPluginSettings(Guid plugInId, bool load, bool create) { return GetPluginSettings(plugInId, load); }
+    /// <summary>The loaded plug-in that the assembly holds; null when none is loaded from it.</summary>
+    public static PlugIn Find(System.Reflection.Assembly pluginAssembly) { return s_loaded.Find(p => p.GetType().Assembly == pluginAssembly); }
     public static PlugIn Find(Guid pluginId)
     {
       return s_loaded.Find(p => p.Id == pluginId);

@@ -107,6 +107,18 @@ namespace Rhino.Render
         return i >= 0 && i + 1 < children.Count ? children[i + 1] : null;
       }
     }
+    /// <summary>The files the content and its child contents use (the image files of its textures).</summary>
+    public string[] GetEmbeddedFilesList()
+    {
+      var files = new System.Collections.Generic.List<string>();
+      void Collect(RenderContent content)
+      {
+        if (content is RenderTexture texture && !string.IsNullOrEmpty(texture.Filename)) files.Add(texture.Filename);
+        foreach (var child in content.m_slots.Values.Select(s => s.Child).Where(c => c != null)) Collect(child);
+      }
+      Collect(this);
+      return files.Distinct(StringComparer.OrdinalIgnoreCase).ToArray();
+    }
     public string ChildSlotName => Parent?.m_slots.FirstOrDefault(kv => kv.Value.Child == this).Key;
     public RenderContent FindChild(string childSlotName) { return m_slots.TryGetValue(childSlotName ?? string.Empty, out var s) ? s.Child : null; }
     public bool SetChild(RenderContent renderContent, string childSlotName) { return SetChild(renderContent, childSlotName, ChangeContexts.Program); }
@@ -347,6 +359,34 @@ namespace Rhino.Render
       if (Id == id) return this;
       foreach (var s in m_slots.Values) { var f = s.Child?.FindById(id); if (f != null) return f; }
       return null;
+    }
+
+    /// <summary>No native object stands behind the stand-in's content.</summary>
+    public IntPtr CppPointer => IntPtr.Zero;
+    /// <summary>Raised when a preview made in the background is ready; the stand-in makes its previews at once, so it is not raised.</summary>
+    public event EventHandler<PreviewRenderedEventArgs> PreviewRendered { add { } remove { } }
+    /// <summary>A plain preview image: a texture drawn over the unit square, other content filled with its colour (a material's diffuse colour, else grey).</summary>
+    public static System.Drawing.Bitmap GenerateRenderContentPreview(LinearWorkflow lwf, RenderContent c, int width, int height, bool bSuppressLocalMapping, PreviewJobSignature pjs, PreviewAppearance pa, ref PreviewRenderResult result)
+    {
+      var bitmap = PlainPreview(c, width, height);
+      result = bitmap != null ? PreviewRenderResult.Success : PreviewRenderResult.Failed;
+      return bitmap;
+    }
+    /// <summary>The plain preview image, as GenerateRenderContentPreview makes it.</summary>
+    public static System.Drawing.Bitmap GenerateQuickContentPreview(RenderContent c, int width, int height, PreviewSceneServer psc, bool bSuppressLocalMapping, int reason, ref Commands.Result result)
+    {
+      var bitmap = PlainPreview(c, width, height);
+      result = bitmap != null ? Commands.Result.Success : Commands.Result.Failure;
+      return bitmap;
+    }
+    static System.Drawing.Bitmap PlainPreview(RenderContent c, int width, int height)
+    {
+      if (c == null || width < 1 || height < 1) return null;
+      var bitmap = new System.Drawing.Bitmap(width, height);
+      if (c is RenderTexture texture && texture.GenerateTextureSimulation(ref bitmap, RenderTexture.TextureEvaluatorFlags.Normal)) return bitmap;
+      var colour = c is RenderMaterial material ? material.SimulateMaterial(true).DiffuseColor : System.Drawing.Color.Gray;
+      using (var g = System.Drawing.Graphics.FromImage(bitmap)) g.Clear(colour);
+      return bitmap;
     }
 
     public virtual void Dispose() { }

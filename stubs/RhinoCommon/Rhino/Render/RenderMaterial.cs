@@ -35,6 +35,8 @@ namespace Rhino.Render
       if (Fields.TryGetValue("ior", out double ior)) simulation.IndexOfRefraction = ior;
       simulation.RenderMaterialInstanceId = Id;
     }
+    /// <summary>A preview scene for the material, set up from the request's appearance.</summary>
+    public PreviewSceneServer NewPreviewSceneServer(SceneServerData ssd) { return new PreviewSceneServer(ssd); }
     public DocObjects.Material SimulateMaterial(bool isForDataOnly)
     {
       var m = new DocObjects.Material();

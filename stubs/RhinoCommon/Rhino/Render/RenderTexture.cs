@@ -18,6 +18,8 @@ namespace Rhino.Render
       get { return Fields.TryGetValue("filename", out string f) ? f : null; }
       set { Fields.Set("filename", value ?? string.Empty); }
     }
+    /// <summary>The texture simulated as a bitmap texture: an image texture is simulated by its own file (no other texture is rendered to a file here).</summary>
+    public SimulatedTexture SimulatedTexture(TextureGeneration tg, int size, DocObjects.RhinoObject obj) { return new SimulatedTexture(Filename); }
     public bool SetFilename(string filename, RhinoDoc doc, ChangeContexts cc) { Fields.Set("filename", filename ?? string.Empty, cc); return true; }
 
     public bool SetProjectionMode(TextureProjectionMode value, ChangeContexts cc) { Fields.Set("rdk-texture-projection-mode", (int)value, cc); return true; }
@@ -37,13 +39,13 @@ namespace Rhino.Render
     }
 
     /// <summary>An evaluator of the texture's colours: an image texture is sampled from its file (repeating, nearest pixel); other textures have none.</summary>
-    /// <summary>Fills the bitmap with the texture's colours over the unit square (v upwards); textures without an evaluator leave it as it is.</summary>
-    public void GenerateTextureSimulation(ref System.Drawing.Bitmap bitmap, TextureEvaluatorFlags ef)
+    /// <summary>Fills the bitmap with the texture's colours over the unit square (v upwards); false, leaving it as it is, for textures without an evaluator.</summary>
+    public bool GenerateTextureSimulation(ref System.Drawing.Bitmap bitmap, TextureEvaluatorFlags ef)
     {
-      if (bitmap == null) return;
+      if (bitmap == null) return false;
       using (var evaluator = CreateEvaluator(ef))
       {
-        if (evaluator == null) return;
+        if (evaluator == null) return false;
         int w = bitmap.Width, h = bitmap.Height;
         for (int y = 0; y < h; y++)
           for (int x = 0; x < w; x++)
@@ -52,6 +54,7 @@ namespace Rhino.Render
             bitmap.SetPixel(x, y, c.AsSystemColor());
           }
       }
+      return true;
     }
     public virtual TextureEvaluator CreateEvaluator(TextureEvaluatorFlags evaluatorFlags)
     {

@@ -17,6 +17,14 @@ namespace Rhino.Runtime
       Console.WriteLine(string.IsNullOrEmpty(source) ? "Exception: {1}" : "Exception ({0}): {1}", source, ex);
     }
 
+    /// <summary>The running program's name and version (those of its entry assembly).</summary>
+    public static void GetCurrentProcessInfo(out string processName, out Version processVersion)
+    {
+      var entry = System.Reflection.Assembly.GetEntryAssembly()?.GetName();
+      processName = entry?.Name ?? System.Diagnostics.Process.GetCurrentProcess().ProcessName;
+      processVersion = entry?.Version ?? new Version(0, 0);
+    }
+
     public static bool RunningOnWindows => Environment.OSVersion.Platform == PlatformID.Win32NT;
     public static bool RunningOnOSX => false;
     public static bool RunningOnLinux => !RunningOnWindows;

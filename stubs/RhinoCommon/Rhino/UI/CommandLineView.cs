@@ -1,5 +1,6 @@
 // Stand-in for the host's command-line view of a view model: each property marked with a
-// RhinoNumber, RhinoInteger, RhinoToggle, RhinoEnum or RhinoAction attribute becomes a command-line
+// RhinoNumber, RhinoInteger, RhinoToggle, RhinoEnum, RhinoString, RhinoStringList (the pick goes to
+// its index property) or RhinoAction attribute becomes a command-line
 // option, in the attributes' order; a picked option writes its value back to the property (or runs
 // the property's command).
 using System;
@@ -61,7 +62,7 @@ namespace Rhino.UI
             break;
           case RhinoToggleAttribute t:
             if (value == null) continue;
-            e.Toggle = new OptionToggle((bool)value, t.OffValue, t.OnValue);
+            e.Toggle = new OptionToggle((bool)value, (Read(t.OffProperty) as string) ?? t.OffValue, (Read(t.OnProperty) as string) ?? t.OnValue);
             index = get.AddOptionToggle(name, ref e.Toggle);
             break;
           case RhinoEnumAttribute en:
@@ -76,10 +77,49 @@ namespace Rhino.UI
             if (!(value is System.Windows.Input.ICommand command) || !command.CanExecute(null)) continue;
             index = get.AddOption(name);
             break;
+          case RhinoStringAttribute _:
+            var text = value as string ?? string.Empty;
+            index = get.AddOptionString(name, ref text);
+            break;
+          case RhinoStringListAttribute sl:
+            var strings = (value as IEnumerable)?.Cast<object>().Select(o => new string(o.ToString().Where(c => char.IsLetterOrDigit(c) || c == '_').ToArray())).ToArray();
+            if (strings == null || strings.Length == 0) continue;
+            var selected = Read(sl.SelectedIndexProperty);
+            index = get.AddOptionList(name, strings, selected == null ? 0 : Math.Max(0, Math.Min(strings.Length - 1, Convert.ToInt32(selected))));
+            e.Choices = strings;
+            break;
           default:
             continue;
         }
         m_entries[index] = e;
+      }
+    }
+
+    /// <summary>Asks for options until Enter: each picked option is written to the view model.</summary>
+    public Commands.Result Run(GetOption get)
+    {
+      get.AcceptNothing(true);
+      for (; ; )
+      {
+        BuildCommandLine(get);
+        var res = get.Get();
+        if (res == Input.GetResult.Option) { UpdateViewModel(get); continue; }
+        if (res == Input.GetResult.Nothing) return Commands.Result.Success;
+        return get.CommandResult();
+      }
+    }
+
+    /// <summary>Runs the object getter with the view model's options until objects are picked; they come back in <paramref name="objects"/>.</summary>
+    public Commands.Result Run(GetObject get, Func<GetObject, Input.GetResult> getter, out List<DocObjects.ObjRef> objects)
+    {
+      objects = new List<DocObjects.ObjRef>();
+      for (; ; )
+      {
+        BuildCommandLine(get);
+        var res = getter(get);
+        if (res == Input.GetResult.Option) { UpdateViewModel(get); continue; }
+        if (res == Input.GetResult.Object) objects.AddRange(get.Objects());
+        return get.CommandResult();
       }
     }
 
@@ -100,6 +140,12 @@ namespace Rhino.UI
           break;
         case RhinoActionAttribute _:
           (e.Property.GetValue(ViewModel) as System.Windows.Input.ICommand)?.Execute(null);
+          break;
+        case RhinoStringAttribute _: e.Property.SetValue(ViewModel, option.StringOptionValue); break;
+        case RhinoStringListAttribute sl:
+          int n = option.CurrentListOptionIndex;
+          if (n < 0 || n >= e.Choices.Length) return false;
+          ViewModel.GetType().GetProperty(sl.SelectedIndexProperty, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic)?.SetValue(ViewModel, n);
           break;
       }
       return true;

@@ -9,5 +9,7 @@ namespace Rhino.UI
     public static string STR(string english, object assemblyOrObject) { return english; }
     public static LocalizeStringPair CON(string english) { return new LocalizeStringPair(english, english); }
     public static LocalizeStringPair COV(string english) { return new LocalizeStringPair(english, english); }
+    public static string COMMANDOPTIONNAME(string english) { return english; }
+    public static string COMMANDOPTIONVALUE(string english) { return english; }
   }
 }

@@ -12,6 +12,9 @@ namespace Rhino.UI
     public static Guid Materials => new Guid("6df2a854-f6ab-4bb8-9d5a-2e1d7c4d5b2c");
     public static Guid Libraries => new Guid("b70a4973-99ca-40c0-b2b2-f1f6b21e4b86");
     public static Guid Notes => new Guid("1d3d1785-2332-428b-a338-e0b5f18ef6a4");
+    public static Guid Environment => new Guid("0b4c2a63-4f7d-4e51-9f14-2c4d8d27a6b1");
+    public static Guid Texture => new Guid("8d1b0a52-7c55-4cf6-a7a2-5b3e4c1f9e07");
+    public static Guid LightManager => new Guid("86777b3d-3d68-4965-84f8-9e01ef51c4e6");
     public static Guid Layouts => new Guid("87fbd7ad-e4bb-49e9-9a1d-4c6d4d3a1d0f");
     public static Guid NamedViews => new Guid("0a8d5b0e-2e0a-4a8d-bb6a-0a1f0f6c9e63");
   }

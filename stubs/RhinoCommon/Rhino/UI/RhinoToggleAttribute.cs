@@ -7,5 +7,8 @@ namespace Rhino.UI
     public RhinoToggleAttribute(int order) : base(order) { }
     public string OffValue { get; set; } = "No";
     public string OnValue { get; set; } = "Yes";
+    /// <summary>The view-model properties holding the off and on words (OffValue and OnValue when unset).</summary>
+    public string OffProperty { get; set; }
+    public string OnProperty { get; set; }
   }
 }

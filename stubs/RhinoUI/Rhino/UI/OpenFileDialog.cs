@@ -8,9 +8,13 @@ namespace Rhino.UI
     public string DefaultExt { get; set; }
     public string FileName { get; set; }
     public string Title { get; set; }
+    /// <summary>The folder the dialog starts in.</summary>
+    public string InitialDirectory { get; set; }
     public bool ShowOpenDialog()
     {
       var dialog = new Eto.Forms.OpenFileDialog { Title = Title, FileName = FileName };
+      if (!string.IsNullOrEmpty(InitialDirectory))
+        dialog.Directory = new System.Uri(System.IO.Path.GetFullPath(InitialDirectory));
       var parts = (Filter ?? string.Empty).Split('|');
       for (int i = 0; i + 1 < parts.Length; i += 2)
         dialog.Filters.Add(new Eto.Forms.FileFilter(parts[i], parts[i + 1].Split(';')));

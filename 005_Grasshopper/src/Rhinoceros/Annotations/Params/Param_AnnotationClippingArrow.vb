@@ -1,4 +1,3 @@
-#If RHINO_SDK Then
 
 Imports System.Windows.Forms
 Imports System.Collections.Generic
@@ -138,4 +137,3 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
   End Class
 
 End Namespace
-#End If

@@ -1,4 +1,3 @@
-#If RHINO_SDK Then
 Imports System.Drawing
 Imports System.Windows.Forms
 Imports System.ComponentModel
@@ -279,4 +278,3 @@ Namespace Grasshopper.Rhinoceros.Render.Params
 
   End Class
 End Namespace
-#End If

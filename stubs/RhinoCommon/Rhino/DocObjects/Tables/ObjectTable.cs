@@ -220,6 +220,8 @@ namespace Rhino.DocObjects.Tables
     }
     public IEnumerable<Guid> GetObjectIdList(ObjectEnumeratorSettings settings) { return GetObjectList(settings).Select(o => o.Id).ToList(); }
     public IEnumerable<Guid> GetObjectIdList(ObjectType typeFilter) { return GetObjectList(typeFilter).Select(o => o.Id).ToList(); }
+    /// <summary>The objects in the group of the index.</summary>
+    public RhinoObject[] FindByGroup(int groupIndex) { return m_doc.Groups.GroupMembers(groupIndex); }
     public RhinoObject[] FindByFilter(ObjectEnumeratorSettings filter) { return GetObjectList(filter).ToArray(); }
     public RhinoObject[] FindByObjectType(ObjectType typeFilter) { return GetObjectList(typeFilter).ToArray(); }
     public RhinoObject[] FindByUserString(string key, string value, bool caseSensitive)

@@ -55,6 +55,16 @@ namespace Rhino.DocObjects.Tables
       return GetViewList((filter & Display.ViewTypeFilter.Model) != 0, (filter & Display.ViewTypeFilter.Page) != 0);
     }
     public Display.RhinoPageView[] GetPageViews() { return m_views.OfType<Display.RhinoPageView>().ToArray(); }
+    /// <summary>Adds the layout of the viewport id (and name) kept in the model file as a new page of the same name and
+    /// size; false when the file has no such layout or the document no views.</summary>
+    public bool ImportPageView(string path, Guid viewportId, string name)
+    {
+      var file = FileIO.File3dm.Read(path, FileIO.File3dm.TableTypeFilter.Settings, FileIO.File3dm.ObjectTypeFilter.None);
+      var view = file?.AllPageViews.Find(v => v.Viewport.Id == viewportId && (name == null || v.Name == name));
+      if (view == null) return false;
+      var size = file.PageSize(viewportId);
+      return AddPageView(view.Name, size.Item1, size.Item2) != null;
+    }
     /// <summary>Adds a layout page of the size (in page units); a headless document has no views.</summary>
     public Display.RhinoPageView AddPageView(string title) { return AddPageView(title, 297, 210); }
     public Display.RhinoPageView AddPageView(string title, bool setActive) { return AddPageView(title, 297, 210, setActive); }

@@ -12,6 +12,7 @@ namespace Rhino.Input.Custom
     ManifoldPolysrf = 0x8000, NonManifoldPolysrf = 0x10000, ClosedPolysrf = 0x20000, OpenPolysrf = 0x40000,
     ClosedMesh = 0x80000, OpenMesh = 0x100000, BoundaryInnerLoop = 0x200000, MateInnerLoop = 0x400000, InnerLoop = 0x600000,
     BoundaryOuterLoop = 0x800000, MateOuterLoop = 0x1000000, OuterLoop = 0x1800000, SlitLoop = 0x2000000, AnyLoop = 0x3E00000,
+    MeshEdge = 0x4000000,
     AcceptAllAttributes = 0
   }
 }

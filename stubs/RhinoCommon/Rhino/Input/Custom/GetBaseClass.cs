@@ -219,6 +219,8 @@ namespace Rhino.Input.Custom
       for (; ; )
       {
         RhinoApp.WriteLine(PromptText());
+        // A result a window posted (its OK or Cancel button) answers the prompt.
+        if (s_posted.HasValue) { var posted = s_posted.Value; s_posted = null; return m_result = posted; }
         // Nothing typed ahead for a timed prompt: the windows handle their messages meanwhile.
         if (m_wait_duration > 0 && !RhinoApp.HasItems) { RhinoApp.Wait(m_wait_duration); return m_result = GetResult.Timeout; }
         var item = RhinoApp.ReadItem();
@@ -270,6 +272,9 @@ namespace Rhino.Input.Custom
     internal bool m_accept_string_default = true;
     internal void SetNumberResult(double value) { m_number = value; }
     internal void ForceResult(GetResult result) { m_result = result; }
+    static GetResult? s_posted;
+    /// <summary>Posts a result to the prompt that is waiting (or the next one): a window's buttons end a prompt this way.</summary>
+    public static void PostCustomMessage(object messageData) { if (messageData is GetResult result) s_posted = result; }
     internal void SetStringResult(string value) { m_string = value; }
   }
 }

@@ -15,6 +15,8 @@ namespace Rhino.Input.Custom
     public string SecondPointPrompt { get; set; } = "End of line";
     public string MidPointPrompt { get; set; }
     public bool FixedLength { get; set; }
+    /// <summary>The other ways to give a line (bisector, normal, angled...) are not offered on the console: two points only.</summary>
+    public void EnableAllVariations(bool enable) { }
     public void SetFirstPoint(Point3d point) { m_first = point; }
     Point3d m_first = Point3d.Unset;
     public Result Get(out Line line)

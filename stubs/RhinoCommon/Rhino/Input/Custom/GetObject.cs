@@ -79,10 +79,62 @@ namespace Rhino.Input.Custom
       return true;
     }
 
+    /// <summary>A piece of a brep typed as "object:e2" (its edge 2) or "object:f0" (its face 0), the object by id or name; null for other items.</summary>
+    ObjRef Piece(RhinoDoc doc, string item)
+    {
+      int colon = item.LastIndexOf(':');
+      if (colon <= 0 || colon + 2 > item.Length || !int.TryParse(item.Substring(colon + 2), out int index) || index < 0) return null;
+      char kind = char.ToLowerInvariant(item[colon + 1]);
+      if (kind != 'e' && kind != 'f') return null;
+      var obj = Matching(doc, item.Substring(0, colon)).FirstOrDefault(o => o.Geometry is Brep);
+      if (obj == null || obj.IsDeleted || obj.IsHidden || (obj.IsLocked && !LockedObjectSelect)) return null;
+      var brep = (Brep)obj.Geometry;
+      if (kind == 'e' && index < brep.Edges.Count) return new ObjRef(obj, new ComponentIndex(ComponentIndexType.BrepEdge, index), brep.Edges[index]);
+      if (kind == 'f' && index < brep.Faces.Count) return new ObjRef(obj, new ComponentIndex(ComponentIndexType.BrepFace, index), brep.Faces[index]);
+      return null;
+    }
+    bool PiecePasses(ObjRef piece)
+    {
+      // An edge is a curve too where edge curves are asked for.
+      var type = piece.Geometry() is BrepEdge ? ObjectType.EdgeFilter | ((GeometryAttributeFilter & GeometryAttributeFilter.EdgeCurve) != 0 ? ObjectType.Curve : ObjectType.None) : ObjectType.Surface;
+      if (GeometryFilter != ObjectType.AnyObject && GeometryFilter != ObjectType.None && (type & GeometryFilter) == 0) return false;
+      if (piece.Geometry() is BrepEdge edge && (GeometryAttributeFilter & (GeometryAttributeFilter.TrimmingBoundaryEdge | GeometryAttributeFilter.SurfaceBoundaryEdge)) != 0)
+      {
+        // an edge on a side of its face's surface is a surface boundary; any other is a trimming boundary
+        var trims = edge.TrimIndices();
+        bool onSide = trims.Length > 0 && trims.All(i => { var iso = edge.Brep.Trims[i].IsoStatus; return iso == IsoStatus.West || iso == IsoStatus.East || iso == IsoStatus.South || iso == IsoStatus.North; });
+        bool trimming = trims.Length > 0 && !onSide;
+        if (!((GeometryAttributeFilter.HasFlag(GeometryAttributeFilter.TrimmingBoundaryEdge) && trimming) || (GeometryAttributeFilter.HasFlag(GeometryAttributeFilter.SurfaceBoundaryEdge) && onSide))) return false;
+      }
+      return CustomGeometryFilter(piece.Object(), piece.Geometry(), piece.GeometryComponentIndex);
+    }
     IEnumerable<RhinoObject> Matching(RhinoDoc doc, string item)
     {
       if (Guid.TryParse(item, out Guid id)) { var o = doc.Objects.FindId(id); return o == null ? Enumerable.Empty<RhinoObject>() : new[] { o }; }
       return doc.Objects.Where(o => string.Equals(o.Name, item, StringComparison.OrdinalIgnoreCase)).ToList();
+    }
+
+    /// <summary>When false, faces of SubD objects are picked as SubD faces; when true they would come as faces of a brep proxy, which this stand-in does not make (no SubD face is picked).</summary>
+    public bool ProxyBrepFromSubD { get; set; } = true;
+
+    /// <summary>
+    /// A typed "object#index" (the object by id or name) picks a component: the face of a brep (or its edge, when the
+    /// filter takes edges and not surfaces), or the face of a SubD; null when there is no such component or the filters refuse it.
+    /// </summary>
+    ObjRef PickComponent(RhinoDoc doc, string item)
+    {
+      int hash = item.LastIndexOf('#');
+      if (hash <= 0 || !int.TryParse(item.Substring(hash + 1), out int index) || index < 0) return null;
+      var obj = Matching(doc, item.Substring(0, hash)).FirstOrDefault(o => !o.IsDeleted && !o.IsHidden && (!o.IsLocked || LockedObjectSelect));
+      if (obj == null) return null;
+      var f = GeometryFilter == ObjectType.None ? ObjectType.AnyObject : GeometryFilter;
+      ComponentIndex ci;
+      GeometryBase piece = null;
+      if (obj.Geometry is Brep b && (f & ObjectType.Surface) != 0 && index < b.Faces.Count) { ci = new ComponentIndex(ComponentIndexType.BrepFace, index); piece = b.Faces[index]; }
+      else if (obj.Geometry is Brep e && (f & ObjectType.EdgeFilter) != 0 && index < e.Edges.Count) { ci = new ComponentIndex(ComponentIndexType.BrepEdge, index); piece = e.Edges[index]; }
+      else if (obj.Geometry is SubD d && !ProxyBrepFromSubD && (f & (ObjectType.Surface | ObjectType.SubD)) != 0 && index < d.Faces.Count) ci = new ComponentIndex(ComponentIndexType.SubdFace, index);
+      else return null;
+      return CustomGeometryFilter(obj, piece ?? obj.Geometry, ci) ? new ObjRef(obj, ci, piece) : null;
     }
 
     public GetResult Get() { return GetMultiple(1, 1); }
@@ -99,7 +151,9 @@ namespace Rhino.Input.Custom
       m_was_preselected = false;
       if (m_preselect)
       {
-        var pre = doc.Objects.GetSelectedObjects(false, false).Where(Passes).ToList();
+        // Selected grips are taken when the filter asks for grips.
+        bool grips = GeometryFilter != ObjectType.AnyObject && (GeometryFilter & ObjectType.Grip) != 0;
+        var pre = doc.Objects.GetSelectedObjects(false, grips).Where(Passes).ToList();
         if (pre.Count > 0 && (maximumNumber <= 0 || pre.Count <= maximumNumber || maximumNumber == 1) && pre.Count >= Math.Max(1, minimumNumber))
         {
           foreach (var o in pre.Take(maximumNumber == 1 ? 1 : int.MaxValue)) m_picked.Add(new ObjRef(o));
@@ -117,7 +171,23 @@ namespace Rhino.Input.Custom
         if (enough) m_accept_nothing = true;
         var rc = Read(item =>
         {
+          var piece = SubObjectSelect ? Piece(doc, item) : null;
+          if (piece != null)
+          {
+            if (!PiecePasses(piece) || m_picked.Any(p => p.ObjectId == piece.ObjectId && p.GeometryComponentIndex.Index == piece.GeometryComponentIndex.Index)) return GetResult.NoResult;
+            m_picked.Add(piece);
+            piece.Object().Select(true);
+            if (m_unselect_on_exit) PostSelected.Add(piece.Object());
+            return GetResult.Object;
+          }
           var found = Matching(doc, item).Where(Passes).Where(o => !m_picked.Any(p => p.ObjectId == o.Id)).ToList();
+          if (found.Count == 0 && SubObjectSelect && PickComponent(doc, item) is ObjRef component)
+          {
+            if (m_picked.Any(p => p.ObjectId == component.ObjectId && p.GeometryComponentIndex.ComponentIndexType == component.GeometryComponentIndex.ComponentIndexType && p.GeometryComponentIndex.Index == component.GeometryComponentIndex.Index))
+              return GetResult.NoResult;
+            if (maximumNumber <= 0 || m_picked.Count < maximumNumber) m_picked.Add(component);
+            return GetResult.Object;
+          }
           if (found.Count == 0) return GetResult.NoResult;
           foreach (var o in found)
           {

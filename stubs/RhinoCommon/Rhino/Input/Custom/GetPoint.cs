@@ -48,8 +48,20 @@ namespace Rhino.Input.Custom
       return Constrain(plane, false);
     }
     public bool Constrain(Curve curve, bool allowPickingPointOffObject) { m_constraint_curve = curve; return true; }
+    /// <summary>Holds picks to the surface (to its closest point).</summary>
+    public bool Constrain(Surface surface, bool allowPickingPointOffObject) { m_constraint_surface = surface; return surface != null; }
+    Surface m_constraint_surface;
+    /// <summary>The surface the pick is held to, with the pick's parameters on it; null when there is none.</summary>
+    public Surface PointOnSurface(out double u, out double v)
+    {
+      u = v = RhinoMath.UnsetValue;
+      if (m_constraint_surface == null || !m_point.IsValid) return null;
+      m_constraint_surface.ClosestPoint(m_point, out u, out v);
+      return m_constraint_surface;
+    }
+    public Point3d[] GetConstructionPoints() { return m_construction.ToArray(); }
     public bool Constrain(Point3d from, Point3d to) { return Constrain(new Line(from, to)); }
-    public void ClearConstraints() { m_constraint_curve = null; m_constraint_line = null; m_constraint_plane = null; }
+    public void ClearConstraints() { m_constraint_curve = null; m_constraint_line = null; m_constraint_plane = null; m_constraint_surface = null; }
     public bool InterruptMouseMove() { return false; }
 
     public event EventHandler<GetPointDrawEventArgs> DynamicDraw;
@@ -69,6 +81,7 @@ namespace Rhino.Input.Custom
     Point3d Constrained(Point3d p)
     {
       if (m_constraint_curve != null && m_constraint_curve.ClosestPoint(p, out double t)) return m_constraint_curve.PointAt(t);
+      if (m_constraint_surface != null && m_constraint_surface.ClosestPoint(p, out double su, out double sv)) return m_constraint_surface.PointAt(su, sv);
       if (m_constraint_line.HasValue) return m_constraint_line.Value.ClosestPoint(p, false);
       if (m_constraint_plane.HasValue) return m_constraint_plane.Value.ClosestPoint(p);
       return p;

@@ -9,6 +9,7 @@ namespace Rhino.Input.Custom
     internal TaskCompleteEventArgs(Task task, RhinoDoc doc) { Task = task; Document = doc; }
     public Task Task { get; }
     public RhinoDoc Document { get; }
+    public RhinoDoc Doc => Document;
     public bool Redraw { get; set; }
   }
 }

@@ -20,6 +20,15 @@ namespace Rhino.UI.Controls
     double? m_value1, m_value2;
     public double Minimum => m_min;
     public double Maximum => m_max;
+    public double Min => m_min;
+    public double Max => m_max;
+    /// <summary>Values set from outside (typed or bound) may pass the range's ends.</summary>
+    public bool AllowValuesToCrossMaxRangeWhenManuallyEntered { get; set; }
+    public bool AllowValuesToCrossMinRangeWhenManuallyEntered { get; set; }
+    /// <summary>The range widens to take a value set beyond it.</summary>
+    public bool UpdateRange { get; set; }
+    /// <summary>Draws the value under the thumb.</summary>
+    public bool DrawNumberUnderPoint { get; set; }
     public void SetMinMax(double min, double max)
     {
       m_min = Math.Min(min, max); m_max = Math.Max(min, max);
@@ -28,6 +37,8 @@ namespace Rhino.UI.Controls
     }
     double Clamp(double v)
     {
+      if (AllowValuesToCrossMaxRangeWhenManuallyEntered || AllowValuesToCrossMinRangeWhenManuallyEntered)
+        return Math.Max(AllowValuesToCrossMinRangeWhenManuallyEntered ? double.MinValue : m_min, Math.Min(AllowValuesToCrossMaxRangeWhenManuallyEntered ? double.MaxValue : m_max, v));
       if (AllowValuesToCrossRange)
         return Math.Max(AllowValuesToCrossMinRange ? double.MinValue : m_min, Math.Min(AllowValuesToCrossMaxRange ? double.MaxValue : m_max, v));
       return Math.Max(m_min, Math.Min(m_max, v));
@@ -41,7 +52,11 @@ namespace Rhino.UI.Controls
     public double? Value1
     {
       get { return m_value1; }
-      set { var v = value.HasValue ? Clamp(value.Value) : (double?)null; if (v == m_value1) return; m_value1 = v; Raise(); }
+      set
+      {
+        if (UpdateRange && value.HasValue) { m_min = Math.Min(m_min, value.Value); m_max = Math.Max(m_max, value.Value); }
+        var v = value.HasValue ? Clamp(value.Value) : (double?)null; if (v == m_value1) return; m_value1 = v; Raise();
+      }
     }
     public double? Value2
     {
@@ -66,6 +81,8 @@ namespace Rhino.UI.Controls
     public bool DrawArrows { get; set; }
     /// <summary>Sets the range anew (as SetMinMax).</summary>
     public void ResetMinMax(double min, double max) { SetMinMax(min, max); }
+    /// <summary>Sets the range anew and the value within it.</summary>
+    public void ResetMinMax(double min, double max, double value) { SetMinMax(min, max); Value1 = value; }
     /// <summary>Raised, and named in PropertyChanged, when a drag of the slider ends.</summary>
     public event EventHandler OnEndChanged;
     protected override void OnMouseUp(MouseEventArgs e) { base.OnMouseUp(e); OnEndChanged?.Invoke(this, EventArgs.Empty); Raise(nameof(OnEndChanged)); }

@@ -24,7 +24,7 @@ namespace Rhino.UI.Internal.TabPanels
     }
 
     /// <summary>Makes this the layout of the main window (the window is not drawn, so it only becomes the current one).</summary>
-    public bool Restore(RhinoDoc doc, Eto.Forms.Window parent, bool quiet)
+    public bool Restore(RhinoDoc doc, Eto.Forms.Control parent, bool quiet)
     {
       WindowLayouts.Current = this;
       return true;

@@ -16,6 +16,9 @@ namespace Rhino.Resources.Assets.Rhino.Eto
       return string.Empty;
     }
 
+    /// <summary>The icon for the light or dark theme (the blank images are the same for both).</summary>
+    public static global::Eto.Drawing.Icon TryGet(string resourceId, global::Eto.Drawing.Size size, bool darkMode) => TryGet(resourceId, size);
+
     /// <summary>The icon at its own size (blank images are 32 by 32).</summary>
     public static global::Eto.Drawing.Icon TryGet(string resourceId) => TryGet(resourceId, new global::Eto.Drawing.Size(32, 32));
   }

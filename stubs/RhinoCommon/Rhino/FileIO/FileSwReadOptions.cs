@@ -1,0 +1,7 @@
+// Stand-in for the host's SolidWorks import options.
+namespace Rhino.FileIO
+{
+  public class FileSwReadOptions
+  {
+  }
+}

@@ -1,0 +1,118 @@
+using System;
+using System.IO;
+using System.Linq;
+using Eto.Forms;
+using Eto.Headless;
+using Rhino.DocObjects;
+using Rhino.FileIO;
+using Rhino.Geometry;
+using Xunit;
+using Audit = Commands.Commands.Audit3dmFile;
+
+namespace Tests
+{
+  /// <summary>Part 003's file audit (a saved model file read chunk by chunk) and layouts, run from the host's registry.</summary>
+  [Collection("Host commands")]
+  public class CommandsAuditTests
+  {
+    /// <summary>A document of a line on a second layer and a circle, saved as a model file.</summary>
+    static string SaveModel(CommandsTests.Session s, out Guid line, out Guid circle)
+    {
+      int parts = s.Doc.Layers.Add("Parts", System.Drawing.Color.Red);
+      line = s.Doc.Objects.AddLine(new Point3d(0, 0, 0), new Point3d(10, 0, 0), new ObjectAttributes { LayerIndex = parts });
+      circle = s.Doc.Objects.AddCircle(new Circle(Point3d.Origin, 5));
+      var path = Path.Combine(Path.GetTempPath(), "audit-" + Guid.NewGuid().ToString("N") + ".3dm");
+      Assert.True(s.Doc.WriteFile(path, new FileWriteOptions()));
+      return path;
+    }
+
+    [Fact]
+    public void ScriptedAuditPrintsEachTableAndObjectRecordOfTheSavedFile()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var path = SaveModel(s, out var line, out var circle);
+        try
+        {
+          // The scripted audit runs the host's text-only audit, which asks for the file on the next line.
+          s.Registry.LoadAssembly(typeof(Host.Audit3dmFileOldCommand).Assembly, TextWriter.Null);
+          Console.SetIn(new StringReader(path + "\n"));
+          s.Run("-Audit3dmFile");
+          var text = s.Text;
+          Assert.Contains("TCODE_PROPERTIES_TABLE: length = ", text);
+          Assert.Contains("TCODE_LAYER_TABLE: length = ", text);
+          Assert.Contains("Layer name = Parts", text);
+          Assert.Equal(2, text.Split('\n').Count(l => l.Contains("TCODE_OBJECT_RECORD: length = ")));
+          Assert.Contains("Rhino object uuid: " + line, text);
+          Assert.Contains("(ON_LineCurve)", text);
+          Assert.Contains("Table tally: 5 chunks", text);
+          Assert.Contains("Command Audit3dmFileOld: Success", text);
+        }
+        finally { File.Delete(path); }
+      }
+    }
+
+    [Fact]
+    public void AuditWindowListsTheTablesAndObjectsOfTheFileReadBack()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var path = SaveModel(s, out var line, out var circle);
+        Audit.MainInterface window = null;
+        EventHandler<ShowingEventArgs> answer = (sender, e) =>
+        {
+          // The progress dialog closes itself when the audit has read the file.
+          if (e.Widget is Audit.AuditProgressForm progress)
+            for (int i = 0; i < 600 && progress.Visible; i++) System.Threading.Thread.Sleep(50);
+          if (e.Widget is Audit.MainInterface main) window = main;
+        };
+        HeadlessPlatform.Showing += answer;
+        try { s.Run("Audit3dmFile \"" + path + "\""); }
+        finally { HeadlessPlatform.Showing -= answer; File.Delete(path); }
+        Assert.Contains("Command Audit3dmFile: Success", s.Text);
+        Assert.NotNull(window);
+        Assert.EndsWith(Path.GetFileName(path), window.Title);
+        var entries = window.ViewModel.AuditEntries;
+        var layers = entries.Single(e => e.TCODE == File3dmTypeCodes.TCODE_LAYER_TABLE);
+        Assert.Equal(new[] { "Default", "Parts" }, layers.Children.Select(c => c.Name));
+        var objects = entries.Single(e => e.TCODE == File3dmTypeCodes.TCODE_OBJECT_TABLE);
+        Assert.Equal(new[] { line, circle }, objects.Children.Select(c => c.Id));
+        Assert.Equal(1, objects.Children[0].LayerIndex);
+        Assert.All(objects.Children, c => Assert.Equal(ObjectType.Curve, c.ObjectType));
+      }
+    }
+
+    [Fact]
+    public void ExportedLayoutImportsIntoAnotherDocument()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Doc.Views.AddPageView("Plan", 420, 297);
+        s.Doc.Views.AddPageView("Elevation", 297, 210);
+        s.Doc.Objects.AddLine(new Point3d(0, 0, 0), new Point3d(10, 0, 0));
+        var path = Path.Combine(Path.GetTempPath(), "layout-" + Guid.NewGuid().ToString("N") + ".3dm");
+        try
+        {
+          s.Run("-ExportLayout Plan \"" + path + "\"");
+          Assert.Contains("Command ExportLayout: Success", s.Text);
+          var file = File3dm.Read(path);
+          Assert.Equal(new[] { "Plan" }, file.AllPageViews.Select(v => v.Name));
+          Assert.Equal(1, file.Objects.Count());
+
+          var target = new Rhino.RhinoDoc();
+          Rhino.RhinoDoc.ActiveDoc = target;
+          s.Run("-ImportLayout \"" + path + "\" 1");
+          Assert.Contains("Command ImportLayout: Success", s.Text);
+          var page = target.Views.GetPageViews().Single();
+          Assert.Equal("Plan", page.PageName);
+          Assert.Equal(420, page.PageWidth);
+          Assert.Equal(297, page.PageHeight);
+          // A layout number past the file's layouts imports nothing.
+          s.Run("-ImportLayout \"" + path + "\" 2");
+          Assert.Single(target.Views.GetPageViews());
+        }
+        finally { File.Delete(path); }
+      }
+    }
+  }
+}

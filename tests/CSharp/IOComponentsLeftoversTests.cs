@@ -1,0 +1,214 @@
+using System.Linq;
+using Grasshopper.Kernel;
+using Grasshopper.Kernel.Types;
+using Grasshopper.Rhinoceros;
+using Rhino.Geometry;
+using Xunit;
+using static Tests.ComponentDocument;
+
+namespace Tests
+{
+  /// <summary>
+  /// The last model components of part 032 (IOComponents.gha): annotation styles and their units,
+  /// centre marks, leaders, clipping participation, object render materials, texture images and
+  /// the unit system's name rule, placed in a document and solved.
+  /// </summary>
+  public class IOComponentsLeftoversTests
+  {
+    static readonly object Server = Grasshopper.Instances.ComponentServer;
+
+    const string AnnotationStyleUnits = "{2eccca8b-b190-4eef-9ead-0659ac1ef900}";
+    const string ModelAnnotationStyle = "{62f8596e-ad64-4012-91d4-9fde13b96442}";
+    const string Centermark = "{413327a1-b01a-4de2-a9f1-71cfdce98e47}";
+    const string Leader = "{c9b4ad52-1e01-4317-bbde-3ababcc31bea}";
+    const string ObjectsClipped = "{0d3a1006-66d9-4f82-b6ca-5e845599b7a4}";
+    const string ObjectRenderMaterial = "{2846E179-728A-4146-B0CE-A33E7D591873}";
+    const string UnitSystemComponent = "{C14E5CC8-AA4E-48EC-B95B-39F96DD36D79}";
+    const string ContentViewer = "{cb8a2956-f62c-47d7-8fc2-046f58a54c18}";
+
+    /// <summary>Places the component with all its inputs and outputs shown (as added from its menu).</summary>
+    static IGH_Component PlaceAll(string id, GH_Document document = null)
+    {
+      var c = Place(id, document);
+      var zui = (IGH_VariableParameterComponent)c;
+      foreach (var side in new[] { GH_ParameterSide.Input, GH_ParameterSide.Output })
+      {
+        var list = side == GH_ParameterSide.Input ? c.Params.Input : c.Params.Output;
+        for (int i = 0; i <= list.Count; i++)
+          while (zui.CanInsertParameter(side, i))
+          {
+            var param = zui.CreateParameter(side, i);
+            if (side == GH_ParameterSide.Input) c.Params.RegisterInputParam(param, i); else c.Params.RegisterOutputParam(param, i);
+            i++;
+          }
+      }
+      zui.VariableParameterMaintenance();
+      return c;
+    }
+
+    static int Input(IGH_Component c, string name) => c.Params.IndexOfInputParam(name);
+    static object Output(IGH_Component c, string name) => Values(c, c.Params.IndexOfOutputParam(name)).SingleOrDefault();
+    static string Problems(IGH_Component c) => Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning);
+
+    [Fact]
+    public void AnnotationUnitsMergeOverridesAndRejectAnUnknownFormat()
+    {
+      var c = PlaceAll(AnnotationStyleUnits);
+      Set(c, Input(c, "Linear Resolution"), -3);
+      Set(c, Input(c, "Fraction Height Scale"), 70.0);
+      Set(c, Input(c, "Prefix"), "L=");
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      Assert.IsType<Grasshopper.Rhinoceros.Annotations.AnnotationUnitsSettings>(c.Params.Output[0].VolatileData.AllData(true).Single());
+      Assert.Equal(0, (int)Output(c, "Linear Resolution"));
+      Assert.Equal(0.7, (double)Output(c, "Fraction Height Scale"), 9);
+      Assert.Equal("L=", Output(c, "Prefix").ToString());
+
+      Set(c, Input(c, "Length Units Format"), 42);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Contains("'42' is not a valid length units format value", Messages(c, GH_RuntimeMessageLevel.Error));
+      Assert.Empty(Values(c, 0));
+    }
+
+    [Fact]
+    public void AnnotationStyleIsBuiltFromANameAndItsSettings()
+    {
+      var units = PlaceAll(AnnotationStyleUnits);
+      Set(units, Input(units, "Prefix"), "R");
+      var style = PlaceAll(ModelAnnotationStyle, units.OnPingDocument());
+      Set(style, Input(style, "Name"), "Metric");
+      Set(style, Input(style, "Scale"), 2.0);
+      style.Params.Input[Input(style, "Units Settings")].AddSource(units.Params.Output[0]);
+      style.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(style));
+      var result = (Grasshopper.Rhinoceros.Annotations.ModelAnnotationStyle)style.Params.Output[0].VolatileData.AllData(true).Single();
+      Assert.Equal("Metric", result.Name.ToString());
+      Assert.Equal(2.0, result.DimensionScale.Value, 9);
+      Assert.Equal("R", result.UnitsSettings.ToAttributes().LengthPrefix);
+
+      Set(style, Input(style, "Name"), "bad\nname");
+      style.OnPingDocument().NewSolution(false);
+      Assert.Contains("is not a valid annotation style name", Messages(style, GH_RuntimeMessageLevel.Error));
+      Assert.Empty(Values(style, 0));
+    }
+
+    [Fact]
+    public void CentermarkFindsTheCentreOfAnEllipse()
+    {
+      var ellipse = new Ellipse(new Plane(new Point3d(1, 2, 0), Vector3d.ZAxis), 4, 2);
+      var c = PlaceAll(Centermark);
+      Set(c, Input(c, "Curve"), new GH_Curve(ellipse.ToNurbsCurve()));
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      Assert.Equal(new Point3d(1, 2, 0), (Point3d)Output(c, "Center Point"));
+      // An ellipse has no single radius.
+      Assert.Null(Output(c, "Radius"));
+
+      // A straight curve has no centre: a remark, no mark.
+      Set(c, Input(c, "Curve"), new GH_Curve(new PolylineCurve(new[] { new Point3d(0, 0, 0), new Point3d(1, 0, 0), new Point3d(1, 1, 0) })));
+      c.OnPingDocument().NewSolution(false);
+      Assert.Contains("Failed to found a curve center", Messages(c, GH_RuntimeMessageLevel.Remark));
+    }
+
+    [Fact]
+    public void LeaderFollowsAPolylineWithStraightSegments()
+    {
+      var points = new[] { new Point3d(0, 0, 0), new Point3d(2, 1, 0), new Point3d(5, 1, 0) };
+      var c = PlaceAll(Leader);
+      Set(c, Input(c, "Curve"), new GH_Curve(new PolylineCurve(points)));
+      Set(c, Input(c, "Text"), "Door");
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      var leader = (Rhino.Geometry.Leader)((IGH_Goo)c.Params.Output[0].VolatileData.AllData(true).Single()).ScriptVariable();
+      Assert.Equal(Rhino.DocObjects.DimensionStyle.LeaderCurveStyle.Polyline, leader.LeaderCurveStyle);
+      var expected = points.Select(p => p.ToString());
+      Assert.Equal(expected, leader.Points3D.Select(p => new Point3d(System.Math.Round(p.X, 9), System.Math.Round(p.Y, 9), System.Math.Round(p.Z, 9)).ToString()));
+      Assert.Equal("Door", Output(c, "Text").ToString());
+    }
+
+    [Fact]
+    public void ObjectsClippedKeepsTheLayersAClippingPlaneExcludes()
+    {
+      var doc = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = doc;
+      doc.Layers.Add("Furniture", System.Drawing.Color.Black);
+      var layer = new Grasshopper.Rhinoceros.Model.ModelLayer(doc.Layers.FindName("Furniture").Id);
+      var c = PlaceAll(ObjectsClipped);
+      Set(c, Input(c, "Clip Filter"), 2);
+      Set(c, Input(c, "Layers"), layer);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      Assert.Equal(2, System.Convert.ToInt32(Output(c, "Clip Filter")));
+      Assert.Equal("Furniture", ((Grasshopper.Rhinoceros.ModelContent)c.Params.Output[c.Params.IndexOfOutputParam("Layers")].VolatileData.AllData(true).Single()).Path.ToString());
+
+      Set(c, Input(c, "Clip Filter"), 7);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Contains("'7' is not a valid clipping filter value", Messages(c, GH_RuntimeMessageLevel.Error));
+    }
+
+    [Fact]
+    public void ObjectRenderMaterialTakesASourceAndIgnoresAnUnknownOne()
+    {
+      var c = PlaceAll(ObjectRenderMaterial);
+      Set(c, Input(c, "Source"), 0);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      Assert.Equal((int)Rhino.DocObjects.ObjectMaterialSource.MaterialFromLayer, System.Convert.ToInt32(Output(c, "Source")));
+      Assert.IsAssignableFrom<Grasshopper.Rhinoceros.Render.ObjectRenderMaterial>(c.Params.Output[0].VolatileData.AllData(true).Single());
+
+      // The value keeps its default source for a code no source has.
+      Set(c, Input(c, "Source"), 9);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal((int)Rhino.DocObjects.ObjectMaterialSource.MaterialFromLayer, System.Convert.ToInt32(Output(c, "Source")));
+    }
+
+    [Fact]
+    public void ContentViewerShowsANumberAndAPlainMaterialPreview()
+    {
+      var doc = new GH_Document { Enabled = true };
+      var viewer = (IOComponents.ContentViewers.ContentViewer)Grasshopper.Instances.ComponentServer.EmitObject(new System.Guid(ContentViewer));
+      var source = new Grasshopper.Kernel.Parameters.Param_GenericObject();
+      source.PersistentData.Append(new GH_Number(2.5));
+      doc.AddObject(source, false);
+      doc.AddObject(viewer, false);
+      viewer.AddSource(source);
+      doc.NewSolution(false);
+      Assert.Contains("2.5", viewer.Message);
+
+      // A material is previewed as a plain image of its colour.
+      var material = new Rhino.DocObjects.Material { DiffuseColor = System.Drawing.Color.FromArgb(255, 200, 30, 40) };
+      source.PersistentData.Clear();
+      var model = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = model;
+      var renderMaterial = Rhino.Render.RenderMaterial.CreateBasicMaterial(material);
+      renderMaterial.Name = "Brick";
+      model.RenderMaterials.Add(renderMaterial);
+      source.PersistentData.Append(new Grasshopper.Rhinoceros.Render.ModelRenderMaterial(renderMaterial));
+      source.ExpireSolution(false);
+      doc.NewSolution(false);
+      using (var bitmap = new System.Drawing.Bitmap(64, 64))
+      {
+        using (var g = System.Drawing.Graphics.FromImage(bitmap))
+          ((IOComponents.ContentViewers.ContentViewerAttributes)viewer.Attributes).RenderContent(g, new System.Drawing.RectangleF(0, 0, 64, 64), 255);
+        Assert.Equal(material.DiffuseColor.ToArgb(), bitmap.GetPixel(32, 32).ToArgb());
+      }
+    }
+
+    [Fact]
+    public void UnitSystemDropsTheNameWhenOnlyAFactorIsGiven()
+    {
+      var c = PlaceAll(UnitSystemComponent);
+      var cubits = new ModelUnitSystem.Value(Rhino.UnitSystem.CustomUnitSystem, "Cubits", 0.45);
+      Set(c, Input(c, "Unit System"), new ModelUnitSystem(cubits));
+      Set(c, Input(c, "Factor"), 2.0);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      Assert.Null(Output(c, "Name"));
+      Assert.Equal(0.9, (double)Output(c, "Meters"), 9);
+
+      Set(c, Input(c, "Name"), "Double cubits");
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("Double cubits", Output(c, "Name").ToString());
+    }
+  }
+}
