@@ -135,7 +135,9 @@ namespace Commands
 
       RegisterSystemPanels();
 
-      Instance.Settings.AddChild("Debug").GetBool("DisableLayoutPanel", defaultValue: false);
+      // The layouts panel is registered unless a debug setting turns it off.
+      if (!Instance.Settings.AddChild("Debug").GetBool("DisableLayoutPanel", defaultValue: false))
+        Panels.RegisterPanel(Instance, typeof(Commands.Layouts.LayoutsPanel), Commands.Layouts.LayoutsPanelViewModel.Title, null, ResourceIds.Svg_Layouts16x16Svg);
 
       PackageManager.UpdatePackagesAsync();
       PackageManager.CleanUpPackages();

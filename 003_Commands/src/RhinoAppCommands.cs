@@ -362,7 +362,9 @@ namespace Commands.Commands.Make2DCommand
 	{
 		FromInputObjects,
 		ByOutputLayers,
-		MaintainSourceLayers
+		MaintainSourceLayers,
+		/// <summary>The helper's name for taking the properties from the input objects.</summary>
+		ByRhinoObjects = FromInputObjects
 	}
 
 	enum LayoutStyle
@@ -370,13 +372,17 @@ namespace Commands.Commands.Make2DCommand
 		View,
 		CPlane,
 		Us4View,
-		Eu4View
+		Eu4View,
+		/// <summary>A perspective layout: none of the command's layout options gives it.</summary>
+		Perspective
 	}
 
 	enum JustificationStyle
 	{
 		LeftJustified,
-		Centered
+		Centered,
+		/// <summary>The helper's name for placing the drawing's lower left corner on the base point.</summary>
+		BottomLeft = LeftJustified
 	}
 }
 

@@ -114,5 +114,31 @@ namespace Tests
         finally { File.Delete(path); }
       }
     }
+
+    [Fact]
+    public void LayoutsPanelListsTheLayoutsAndItsViewModelAddsAGroup()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var plan = s.Doc.Views.AddPageView("Plan", 420, 297);
+        s.Doc.Views.AddPageView("Elevation", 297, 210);
+        var panel = (global::Commands.Commands.Layouts.LayoutsPanel)Rhino.UI.Panels.GetPanel(global::Commands.Commands.Layouts.LayoutsPanel.PanelId, s.Doc.RuntimeSerialNumber);
+        Assert.NotNull(panel);
+        var grid = panel.Children.OfType<TreeGridView>().Single();
+        string NameOf(object item) => (string)item.GetType().GetProperty("Name").GetValue(item);
+        // One row for all layouts, holding the document's pages in page order.
+        var all = (TreeGridItem)grid.DataStore[0];
+        Assert.Equal(new[] { "Plan", "Elevation" }, all.Children.Select(NameOf));
+
+        // A new group takes the selected layout.
+        var vm = panel.GetType().GetProperty("ViewModel", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).GetValue(panel);
+        vm.GetType().GetMethod("SetSelectedItems").Invoke(vm, new object[] { new object[] { all.Children[0] } });
+        vm.GetType().GetMethod("CreateNewPageViewGroup").Invoke(vm, new object[] { null });
+        var group = s.Doc.PageViewGroups.Single();
+        Assert.Equal("Group", group.Name);
+        Assert.Equal(new[] { plan }, group.GetMembers());
+        Assert.Contains("Group", Enumerable.Range(0, grid.DataStore.Count).Select(i => NameOf(grid.DataStore[i])));
+      }
+    }
   }
 }

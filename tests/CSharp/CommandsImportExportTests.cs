@@ -195,8 +195,8 @@ namespace Tests
         var quads = Mesh.CreateFromPlane(Plane.WorldXY, new Interval(0, 2), new Interval(0, 1), 2, 1);
         var subdId = s.Doc.Objects.AddSubD(SubD.CreateFromMesh(quads), new ObjectAttributes { Name = "sub" });
 
-        // Faces are picked as object#index: two faces of the box and the second face of the SubD.
-        s.Run("TestSetPerFaceColor box#0 box#3 sub#1 \"\" 255,0,0");
+        // Faces are picked as object:fN: two faces of the box and the second face of the SubD.
+        s.Run("TestSetPerFaceColor box:f0 box:f3 sub:f1 \"\" 255,0,0");
         var brep = ((BrepObject)s.Doc.Objects.FindId(id)).BrepGeometry;
         var red = System.Drawing.Color.FromArgb(255, 0, 0).ToArgb();
         Assert.Equal(new[] { 0, 3 }, Enumerable.Range(0, brep.Faces.Count).Where(i => brep.Faces[i].PerFaceColor.ToArgb() == red));

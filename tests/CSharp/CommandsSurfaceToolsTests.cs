@@ -7,7 +7,7 @@ using Xunit;
 
 namespace Tests
 {
-  /// <summary>The surface tools of part 003 (silhouettes, merge, developable loft, spheres, grip alignment) run from the host by name.</summary>
+  /// <summary>The surface tools of part 003 (silhouettes, merge, multi-match, Make2D, developable loft, spheres, grip alignment) run from the host by name.</summary>
   [Collection("Host commands")]
   public class CommandsSurfaceToolsTests
   {
@@ -27,19 +27,19 @@ namespace Tests
         var sphere = s.Doc.Objects.AddSurface(NurbsSurface.CreateFromSphere(new Sphere(center, 2)));
         s.Run("Silhouette " + sphere + " \"\"");
         var vp = s.Doc.Views.ActiveView.ActiveViewport;
-        var curves = s.Doc.Objects.OfType<CurveObject>().Select(o => o.CurveGeometry).ToList();
-        Assert.NotEmpty(curves);
-        Assert.True(curves.Sum(c => c.GetLength()) > 2 * Math.PI * 2 * 0.5);
-        foreach (var c in curves)
-          for (int i = 0; i <= 10; i++)
-          {
-            var p = c.PointAt(c.Domain.ParameterAt(i / 10.0));
-            Assert.Equal(2, p.DistanceTo(center), 1);
-            var view = vp.IsParallelProjection ? vp.CameraDirection : p - vp.CameraLocation;
-            view.Unitize();
-            var normal = p - center; normal.Unitize();
-            Assert.True(Math.Abs(normal * view) < 0.05, "the normal is square to the view at the outline");
-          }
+        // One closed outline, as long as a great circle (the camera is far off).
+        var c = Assert.Single(s.Doc.Objects.OfType<CurveObject>()).CurveGeometry;
+        Assert.True(c.IsClosed);
+        Assert.Equal(4 * Math.PI, c.GetLength(), 1);
+        for (int i = 0; i <= 10; i++)
+        {
+          var p = c.PointAt(c.Domain.ParameterAt(i / 10.0));
+          Assert.Equal(2, p.DistanceTo(center), 1);
+          var view = vp.IsParallelProjection ? vp.CameraDirection : p - vp.CameraLocation;
+          view.Unitize();
+          var normal = p - center; normal.Unitize();
+          Assert.True(Math.Abs(normal * view) < 0.05, "the normal is square to the view at the outline");
+        }
       }
     }
 
@@ -95,6 +95,55 @@ namespace Tests
           Assert.True(matched.DistanceTo(new Point3d(1.2, matched.Y, 0.3)) < 1e-3, matched.ToString());
           Assert.True(srf.PointAt(du.T0, v).DistanceTo(new Point3d(0, k / 4.0, 0)) < 1e-9, "the far side stays");
         }
+      }
+    }
+
+    [Fact]
+    public void Make2DDrawsTheBoxSeenFromAbove()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var vp = s.Doc.Views.ActiveView.ActiveViewport;
+        vp.SetToPlanView(Point3d.Origin, Vector3d.XAxis, Vector3d.YAxis, false);
+        var box = s.Doc.Objects.AddBrep(Brep.CreateFromBox(new BoundingBox(new Point3d(3, 1, 0), new Point3d(13, 5, 2))));
+        s.Run("-Make2D " + box + " \"\" \"\"");
+        Assert.Contains("Command Make2D: Success", s.Text);
+        var drawn = s.Doc.Objects.OfType<CurveObject>().ToList();
+        Assert.NotEmpty(drawn);
+        var bbox = BoundingBox.Empty;
+        foreach (var c in drawn) bbox.Union(c.CurveGeometry.GetBoundingBox(true));
+        // The outline seen from above: 10 by 4, flat on the world XY plane.
+        Assert.Equal(10, bbox.Max.X - bbox.Min.X, 6);
+        Assert.Equal(4, bbox.Max.Y - bbox.Min.Y, 6);
+        Assert.Equal(0, bbox.Max.Z - bbox.Min.Z, 6);
+        // On the visible curves layer under the output layer.
+        var layer = s.Doc.Layers[drawn[0].Attributes.LayerIndex];
+        Assert.Equal("Curves", layer.Name);
+        Assert.Equal("Visible", s.Doc.Layers.FindId(layer.ParentLayerId).Name);
+      }
+    }
+
+    [Fact]
+    public void Make2DTakesTheLayerNameTypedInItsDialog()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Doc.Views.ActiveView.ActiveViewport.SetToPlanView(Point3d.Origin, Vector3d.XAxis, Vector3d.YAxis, false);
+        var box = s.Doc.Objects.AddBrep(Brep.CreateFromBox(new BoundingBox(new Point3d(0, 0, 0), new Point3d(2, 2, 2))));
+        EventHandler<Eto.Headless.ShowingEventArgs> type = (sender, e) =>
+        {
+          if (!(e.Widget is Rhino.UI.Forms.CommandDialog dialog)) return;
+          ((Eto.Forms.Container)dialog.Content).Children.OfType<Eto.Forms.TextBox>().Single().Text = "Plan";
+          dialog.OkButton.PerformClick();
+        };
+        Eto.Headless.HeadlessPlatform.Showing += type;
+        try { s.Run("Make2D " + box + " \"\""); }
+        finally { Eto.Headless.HeadlessPlatform.Showing -= type; }
+        Assert.Contains("Command Make2D: Success", s.Text);
+        var drawn = s.Doc.Objects.OfType<CurveObject>().First();
+        var layer = s.Doc.Layers[drawn.Attributes.LayerIndex];
+        var root = s.Doc.Layers.FindId(s.Doc.Layers.FindId(layer.ParentLayerId).ParentLayerId);
+        Assert.Equal("Plan", root.Name);
       }
     }
 

@@ -16,7 +16,7 @@ namespace Tests
   public class CommandsTabPanelsTests
   {
     /// <summary>Writes a toolbar file of a new id: macros _Line and _Circle, toolbars Main (Line, a separator, Circle linking
-    /// to Curves) and Curves, a menu Curve.</summary>
+    /// to Curves) and Curves, a menu Curve, a visible group of Curves and a hidden one of Main.</summary>
     static string WriteRui(string folder, string alias, out Guid id, Guid? fileId = null)
     {
       Directory.CreateDirectory(folder);
@@ -30,8 +30,16 @@ namespace Tests
         "<toolbars><toolbar id=\"" + main + "\"><name>Main</name><item id=\"" + Guid.NewGuid() + "\" left=\"" + line + "\"/>" +
         "<item id=\"" + Guid.NewGuid() + "\" separator=\"true\"/><item id=\"" + Guid.NewGuid() + "\" left=\"" + circle + "\" link=\"" + curves + "\"/></toolbar>" +
         "<toolbar id=\"" + curves + "\"><name>Curves</name></toolbar></toolbars>" +
-        "<menus><menu id=\"" + Guid.NewGuid() + "\"><name>Curve</name><item macro=\"" + line + "\"/></menu></menus></rui>");
+        "<menus><menu id=\"" + Guid.NewGuid() + "\"><name>Curve</name><item macro=\"" + line + "\"/></menu></menus>" +
+        "<groups><group id=\"" + Guid.NewGuid() + "\" visible=\"true\"><name>Curve tools</name><toolbar id=\"" + curves + "\"/></group>" +
+        "<group id=\"" + Guid.NewGuid() + "\"><name>Hidden</name><toolbar id=\"" + main + "\"/></group></groups></rui>");
       return path;
+    }
+
+    static void LoadDefaultFile()
+    {
+      if (!RuiCache.GlobalInstance.TryGetRuiFile(Rhino.UI.Internal.RuiIo.RuiDefaultRui.Id, out _))
+        Assert.NotNull(ToolBarFileController.LinkToFile(WriteRui(NewFolder(), "Default", out _, Rhino.UI.Internal.RuiIo.RuiDefaultRui.Id)));
     }
 
     static string NewFolder() { return Path.Combine(Path.GetTempPath(), "tabpanels-" + Guid.NewGuid().ToString("N")); }
@@ -123,8 +131,7 @@ namespace Tests
     {
       using (var s = new CommandsTests.Session())
       {
-        if (!RuiCache.GlobalInstance.TryGetRuiFile(Rhino.UI.Internal.RuiIo.RuiDefaultRui.Id, out _))
-          Assert.NotNull(ToolBarFileController.LinkToFile(WriteRui(NewFolder(), "Default", out _, Rhino.UI.Internal.RuiIo.RuiDefaultRui.Id)));
+        LoadDefaultFile();
         object[] items = null;
         string dump = null;
         EventHandler<ShowingEventArgs> answer = (sender, e) =>
@@ -173,6 +180,18 @@ namespace Tests
           HeadlessPlatform.Showing -= answer;
           SvgSwitcher.SetSvgEditor(saved);
         }
+      }
+    }
+    [Fact]
+    public void TestDefaultRuiAsNewPanelShowsTheToolbarsOfTheVisibleGroupsOnly()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        LoadDefaultFile();
+        s.Run("TestDefaultRuiAsNewPanel");
+        Assert.True(UIInstance.TryGetNewOrExistingInstance(s.Doc.RuntimeSerialNumber, out var instance));
+        var shown = instance.ShownToolBars.Where(t => t.FileId == Rhino.UI.Internal.RuiIo.RuiDefaultRui.Id).Select(t => t.ToolBar.Name.GetText());
+        Assert.Equal(new[] { "Curves" }, shown);
       }
     }
   }

@@ -25,6 +25,8 @@ namespace Tests
     const string ObjectRenderMaterial = "{2846E179-728A-4146-B0CE-A33E7D591873}";
     const string UnitSystemComponent = "{C14E5CC8-AA4E-48EC-B95B-39F96DD36D79}";
     const string ContentViewer = "{cb8a2956-f62c-47d7-8fc2-046f58a54c18}";
+    const string TextureEvaluator = "{9834dbb0-5d3c-4c50-ae4f-2b52097b949d}";
+    const string ExportTextureAsImage = "{e5533f6d-ccd4-409f-b53c-53c1599a9564}";
 
     /// <summary>Places the component with all its inputs and outputs shown (as added from its menu).</summary>
     static IGH_Component PlaceAll(string id, GH_Document document = null)
@@ -191,6 +193,60 @@ namespace Tests
         using (var g = System.Drawing.Graphics.FromImage(bitmap))
           ((IOComponents.ContentViewers.ContentViewerAttributes)viewer.Attributes).RenderContent(g, new System.Drawing.RectangleF(0, 0, 64, 64), 255);
         Assert.Equal(material.DiffuseColor.ToArgb(), bitmap.GetPixel(32, 32).ToArgb());
+      }
+    }
+
+    [Fact]
+    public void TextureIsSampledAndSavedAsAnImage()
+    {
+      var folder = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "IOComponentsLeftovers-" + System.Guid.NewGuid().ToString("N"));
+      System.IO.Directory.CreateDirectory(folder);
+      try
+      {
+        // Left half red, right half blue.
+        var file = System.IO.Path.Combine(folder, "halves.png");
+        using (var image = new System.Drawing.Bitmap(2, 1))
+        {
+          image.SetPixel(0, 0, System.Drawing.Color.Red);
+          image.SetPixel(1, 0, System.Drawing.Color.Blue);
+          image.Save(file, System.Drawing.Imaging.ImageFormat.Png);
+        }
+        var texture = new Grasshopper.Rhinoceros.Render.ModelRenderTexture(Rhino.Render.RenderTexture.NewBitmapTexture(file, null));
+
+        var evaluate = PlaceAll(TextureEvaluator);
+        Set(evaluate, Input(evaluate, "Texture"), texture);
+        Set(evaluate, Input(evaluate, "UVW"), new Point3d(0.25, 0.5, 0), new Point3d(0.75, 0.5, 0));
+        evaluate.OnPingDocument().NewSolution(false);
+        Assert.Equal("", Problems(evaluate));
+        var reds = Values(evaluate, evaluate.Params.IndexOfOutputParam("Red")).Select(System.Convert.ToDouble).ToArray();
+        var blues = Values(evaluate, evaluate.Params.IndexOfOutputParam("Blue")).Select(System.Convert.ToDouble).ToArray();
+        Assert.True(reds[0] > 0.9 && blues[0] < 0.1 && reds[1] < 0.1 && blues[1] > 0.9);
+
+        var save = PlaceAll(ExportTextureAsImage);
+        var target = System.IO.Path.Combine(folder, "copy.png");
+        Set(save, Input(save, "Texture"), texture);
+        Set(save, Input(save, "File Path"), target);
+        Set(save, Input(save, "Width"), 8);
+        Set(save, Input(save, "Height"), 4);
+        Set(save, Input(save, "Export"), true);
+        save.OnPingDocument().NewSolution(false);
+        Assert.Equal("", Problems(save));
+        Assert.True((bool)Output(save, "Exported"));
+        using (var copy = new System.Drawing.Bitmap(target))
+        {
+          Assert.Equal(new System.Drawing.Size(8, 4), copy.Size);
+          Assert.Equal(System.Drawing.Color.Red.ToArgb(), copy.GetPixel(1, 2).ToArgb());
+          Assert.Equal(System.Drawing.Color.Blue.ToArgb(), copy.GetPixel(6, 2).ToArgb());
+        }
+
+        // A file that is there already stays unless overwriting is asked for.
+        save.Params.Input[Input(save, "Export")].ExpireSolution(false);
+        save.OnPingDocument().NewSolution(false);
+        Assert.Contains("already exists", Messages(save, GH_RuntimeMessageLevel.Warning));
+      }
+      finally
+      {
+        System.IO.Directory.Delete(folder, true);
       }
     }
 

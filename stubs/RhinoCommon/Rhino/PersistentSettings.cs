@@ -40,6 +40,8 @@ namespace Rhino
     /// <summary>Keeps the setting out of the settings pages.</summary>
     public void HideSettingFromUserInterface(string key) { m_hidden.Add(key); }
     public bool IsSettingHiddenFromUserInterface(string key) { return m_hidden.Contains(key); }
+    /// <summary>Whether the settings are left out of the options the user sees.</summary>
+    public bool HiddenFromUserInterface { get; set; }
     public PersistentSettings GetChild(string key)
     {
       if (!m_children.TryGetValue(key, out var child)) throw new KeyNotFoundException(key);

@@ -131,6 +131,11 @@ namespace Rhino
     public static void SetCommandPromptMessage(string prompt) { SetCommandPrompt(prompt); }
 
     /// <summary>Evaluates a text field formula such as %&lt;UserText("key")&gt;% for an object.</summary>
+    /// <summary>Evaluates the formula for an object inside blocks: the innermost block instance is the context.</summary>
+    public static string ParseTextField(string formula, DocObjects.RhinoObject obj, DocObjects.RhinoObject topParentObject, DocObjects.RhinoObject immediateParentObject)
+    {
+      return TextFieldEvaluator.Evaluate(formula, obj, immediateParentObject ?? topParentObject);
+    }
     public static string ParseTextField(string formula, DocObjects.RhinoObject obj, DocObjects.RhinoObject topParentObject)
     {
       return TextFieldEvaluator.Evaluate(formula, obj, topParentObject);

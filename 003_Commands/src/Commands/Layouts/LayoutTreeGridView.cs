@@ -372,9 +372,9 @@ namespace Commands.Commands.Layouts
         // Only page rows are restyled; group rows keep the default font. macOS uses the small font
         // sizes.
         if (HostUtils.RunningOnOSX)
-          args.Font = item.IsActiveLayout ? Resources.EtoFonts.SmallBoldFont : Resources.EtoFonts.SmallFont;
+          args.Font = item.IsActiveLayout ? EtoFonts.SmallBoldFont : EtoFonts.SmallFont;
         else
-          args.Font = item.IsActiveLayout ? Resources.EtoFonts.NormalBoldFont : Resources.EtoFonts.NormalFont;
+          args.Font = item.IsActiveLayout ? EtoFonts.NormalBoldFont : EtoFonts.NormalFont;
       }
     }
 

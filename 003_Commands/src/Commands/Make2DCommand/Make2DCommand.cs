@@ -768,7 +768,8 @@ namespace Commands.Commands.Make2DCommand
 
                 // let the user change the options
                 GetResult gr = go.Get();
-                rc = go.CommandResult();
+                // Enter (Nothing) accepts the options: it ends the loop below as a success.
+                rc = gr == GetResult.Nothing ? Result.Success : go.CommandResult();
                 if (rc != Result.Success)
                     continue;
                 if (gr == GetResult.Option && go.Option() != null)

@@ -70,7 +70,7 @@ namespace IOComponents.Rhinoceros.Render
           Name = "UVW",
           NickName = "uvw",
           Description = "Texture coordinates (UVW) to evalute on the texture",
-          Access = GH_ParamAccess.item,
+          Access = GH_ParamAccess.list,
         }
       ),
     };

@@ -265,7 +265,7 @@ namespace IOComponents.Rhinoceros.Viewports
             // and is passed to the projection change. A zero or negative input would give a zero
             // or reversed direction.
             inTarget = Math.Max(
-                inTarget ?? viewportInfo.TargetDistance(usePerspective: true),
+                inTarget ?? viewportInfo.TargetDistance(true),
                 RhinoMath.Epsilon
             );
 
@@ -330,7 +330,7 @@ namespace IOComponents.Rhinoceros.Viewports
             TrySetData(DA, outputs[i++].Param.Name, () => outModelView.Title);
             TrySetData(DA, outputs[i++].Param.Name, () => viewportInfo.IsPerspectiveProjection);
             TrySetData(DA, outputs[i++].Param.Name, () => new Plane(viewportInfo.CameraLocation, viewportInfo.CameraX, viewportInfo.CameraY));
-            TrySetData(DA, outputs[i++].Param.Name, () => viewportInfo.TargetDistance(usePerspective: true));
+            TrySetData(DA, outputs[i++].Param.Name, () => viewportInfo.TargetDistance(true));
             TrySetData(DA, outputs[i++].Param.Name, () => new Interval(viewportInfo.FrustumLeft, viewportInfo.FrustumRight));
             TrySetData(DA, outputs[i++].Param.Name, () => new Interval(viewportInfo.FrustumBottom, viewportInfo.FrustumTop));
             TrySetData(DA, outputs[i++].Param.Name, () => new Interval(viewportInfo.FrustumNear, viewportInfo.FrustumFar));
@@ -454,7 +454,6 @@ namespace IOComponents.Rhinoceros.Viewports
                     Name = "Display Mode",
                     NickName = "Dm",
                     Description = "The view's display mode",
-                    Hidden = false
                 },
                 ParamRelevance.Primary
             ),

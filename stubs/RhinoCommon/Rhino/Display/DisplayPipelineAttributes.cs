@@ -34,6 +34,8 @@ namespace Rhino.Display
     public bool DisableTransparency { get; set; }
     public bool PerPixelLighting { get; set; }
     public bool ShowEdges { get; set; } = true;
+    /// <summary>Whether the surfaces where clipping planes cut closed objects are drawn.</summary>
+    public bool ShowClipIntersectionSurfaces { get; set; }
     public bool ShowMeshEdges { get; set; }
     public bool ShowIsoCurves { get; set; } = true;
     public bool ShowCreases { get; set; } = true;

@@ -5,6 +5,7 @@ namespace Rhino.Display
   {
     internal RhinoPageView(RhinoDoc doc, string name) : base(doc, name) { PageName = name; }
     public string PageName { get; set; }
+    public string Description { get; set; }
     readonly System.Collections.Generic.List<int> m_groups = new System.Collections.Generic.List<int>();
     /// <summary>Puts the layout in the layout group of the index.</summary>
     public bool AddToPageViewGroup(int groupIndex)

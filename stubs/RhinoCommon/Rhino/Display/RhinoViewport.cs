@@ -164,6 +164,8 @@ namespace Rhino.Display
       ChangeCounter++;
     }
     public Plane GetFrustumNearPlane() { return new Plane(CameraLocation, CameraDirection); }
+    /// <summary>The four corners of the near clipping rectangle (left bottom, right bottom, left top, right top).</summary>
+    public Point3d[] GetNearRect() { return Snapshot().GetNearPlaneCorners(); }
     public bool GetFrustumNearPlane(out Plane plane) { plane = Snapshot().FrustumNearPlane; return plane.IsValid; }
     public bool GetFrustumFarPlane(out Plane plane) { plane = Snapshot().FrustumFarPlane; return plane.IsValid; }
     /// <summary>The point's position in the view window (pixels).</summary>

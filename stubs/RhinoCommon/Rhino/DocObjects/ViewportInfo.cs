@@ -50,7 +50,7 @@ namespace Rhino.DocObjects
     public bool IsValidFrustum => m_left < m_right && m_bottom < m_top && m_near > 0 && m_near < m_far;
 
     public bool IsParallelProjection { get { return m_parallel; } set { m_parallel = value; if (value) m_two_point = false; } }
-    public bool IsPerspectiveProjection => !m_parallel;
+    public bool IsPerspectiveProjection { get { return !m_parallel; } set { IsParallelProjection = !value; } }
     public bool IsTwoPointPerspectiveProjection => !m_parallel && m_two_point;
     /// <summary>Whether the parallel view is seen as reflected in a mirror (a reflected ceiling plan).</summary>
     public bool IsParallelReflectedProjection { get; private set; }
@@ -151,6 +151,13 @@ namespace Rhino.DocObjects
     {
       left = m_left; right = m_right; bottom = m_bottom; top = m_top; nearDistance = m_near; farDistance = m_far;
       return IsValidFrustum;
+    }
+    /// <summary>Sets the near and far distances and puts the target at the target distance along the camera direction (the minimum near values are not modelled).</summary>
+    public bool SetFrustumNearFar(double nearDistance, double farDistance, double minNearDistance, double minNearOverFar, double targetDistance)
+    {
+      if (!SetFrustumNearFar(nearDistance, farDistance)) return false;
+      if (targetDistance > 0) { var d = m_direction; d.Unitize(); TargetPoint = m_location + targetDistance * d; }
+      return true;
     }
     public bool SetFrustumNearFar(double nearDistance, double farDistance)
     {

@@ -55,6 +55,8 @@ namespace Rhino.Geometry
     }
     /// <summary>Filleting brep edges is not modelled: null.</summary>
     public static Brep[] CreateFilletEdges(Brep brep, IEnumerable<int> edgeIndices, IEnumerable<double> startRadii, IEnumerable<double> endRadii, BlendType blendType, RailType railType, bool setbackFillets, double tolerance, double angleTolerance) { return null; }
+    /// <summary>Variable-radius edge fillets are not modelled either: null.</summary>
+    public static Brep[] CreateFilletEdgesVariableRadius(Brep brep, IEnumerable<int> edgeIndices, IDictionary<int, IList<BrepEdgeFilletDistance>> edgeDistances, BlendType blendType, RailType railType, bool setbackFillets, double tolerance, double angleTolerance) { return null; }
     public bool IsSolid => m_faces.Count > 0 && EdgeLines().All(e => EdgeUseCount(e) == 2);
     public bool IsManifold => EdgeLines().All(e => EdgeUseCount(e) <= 2);
     /// <summary>Whether the brep is manifold and its faces can be oriented alike: no edge is run the same way by two faces.</summary>

@@ -596,6 +596,8 @@ namespace Rhino.Geometry
     }
     /// <summary>Simplification is not modelled: null, the answer for a curve that cannot be simplified.</summary>
     public Curve Simplify(CurveSimplifyOptions options, double distanceTolerance, double angleToleranceRadians) { return null; }
+    /// <summary>Drops the pieces no longer than the tolerance; true when some were dropped. A curve of one piece has none to drop.</summary>
+    public virtual bool RemoveShortSegments(double tolerance) { return false; }
     /// <summary>1 when the curve's NURBS form is exact (NURBS, lines, arcs, polylines), 2 when it is approximated by samples, 0 when invalid.</summary>
     public int HasNurbsForm() { return !IsValid ? 0 : this is NurbsCurve || this is LineCurve || this is ArcCurve || this is PolylineCurve ? 1 : 2; }
     public virtual NurbsCurve ToNurbsCurve() { return NurbsCurve.CreateFromPoints(Sample(64), 1); }

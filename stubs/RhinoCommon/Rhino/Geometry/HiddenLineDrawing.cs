@@ -1,5 +1,5 @@
 // Stand-in for the host's hidden-line drawing: a parallel projection of the curves, brep edges and mesh
-// edges onto the view plane. Nothing is hidden behind other objects; curves lying wholly on the cut side
+// edges onto the view plane, in the view's coordinates (flattened onto its plane when asked). Nothing is hidden behind other objects; curves lying wholly on the cut side
 // of a clipping plane (the side its normal points to) and curves seen end-on are left out.
 using System;
 using System.Collections.Generic;
@@ -13,26 +13,58 @@ namespace Rhino.Geometry
     readonly List<HiddenLineDrawingSegment> m_segments = new List<HiddenLineDrawingSegment>();
     public IEnumerable<HiddenLineDrawingSegment> Segments => m_segments;
 
+    readonly List<HiddenLineDrawingPoint> m_points = new List<HiddenLineDrawingPoint>();
+    /// <summary>The drawn points: none, as points are not given to the drawing here.</summary>
+    public IEnumerable<HiddenLineDrawingPoint> Points => m_points;
+    /// <summary>The view the drawing was made for.</summary>
+    public DocObjects.ViewportInfo Viewport { get; private set; }
+    /// <summary>From world coordinates to the drawing's: the view's plane through its target to the world XY plane (depth along Z).</summary>
+    public Transform WorldToHiddenLine { get; private set; } = Transform.Identity;
+    public void Dispose() { }
+
+    /// <summary>The box round the visible segments (and the hidden ones when asked), in drawing coordinates.</summary>
+    public BoundingBox BoundingBox(bool includeHidden)
+    {
+      var box = Geometry.BoundingBox.Empty;
+      foreach (var s in m_segments)
+        if (s.SegmentVisibility == HiddenLineDrawingSegment.Visibility.Visible || (includeHidden && s.SegmentVisibility == HiddenLineDrawingSegment.Visibility.Hidden))
+          box.Union(s.CurveGeometry.GetBoundingBox(true));
+      return box;
+    }
+
+    /// <summary>Visible segments of one source curve are already whole here (nothing splits them): nothing to rejoin.</summary>
+    public void RejoinCompatibleVisible() { }
+
+    /// <summary>The drawing, with large edges included (every edge is drawn here).</summary>
+    public static HiddenLineDrawing Compute(HiddenLineDrawingParameters parameters, bool includeLargeEdges, IProgress<double> progress, CancellationToken cancelToken, bool multipleThreads = true)
+    {
+      return Compute(parameters, multipleThreads, progress, cancelToken);
+    }
+
+    /// <summary>Segments are in drawing coordinates (see WorldToHiddenLine); Flatten puts them on its XY plane.</summary>
     public static HiddenLineDrawing Compute(HiddenLineDrawingParameters parameters, bool multipleThreads, IProgress<double> progress, CancellationToken cancelToken)
     {
       var vp = parameters?.m_viewport;
       if (vp == null) return null;
       var viewPlane = new Plane(vp.TargetPoint, vp.CameraX, vp.CameraY);
-      var xform = Transform.PlanarProjection(viewPlane);
-      if (parameters.Flatten) xform = Transform.PlaneToPlane(viewPlane, Plane.WorldXY) * xform;
+      var toView = Transform.PlaneToPlane(viewPlane, Plane.WorldXY);
+      var flat = toView * Transform.PlanarProjection(viewPlane);
+      var xform = parameters.Flatten ? flat : toView;
 
-      var rc = new HiddenLineDrawing();
+      var rc = new HiddenLineDrawing { Viewport = new DocObjects.ViewportInfo(vp), WorldToHiddenLine = toView };
       foreach (var obj in parameters.m_objects)
       {
         if (cancelToken.IsCancellationRequested) return null;
         foreach (var pair in SourceCurves(obj.Geometry))
         {
           var curve = pair.Item1;
-          if (parameters.m_clipping_planes.Any(pl => IsCutAway(curve, pl))) continue;
+          if ((obj.m_clipping_planes ?? parameters.m_clipping_planes).Any(pl => IsCutAway(curve, pl))) continue;
           var projected = curve.DuplicateCurve();
           projected.Transform(xform);
           // Curves seen end-on project to a point and draw nothing.
-          if (projected.GetLength() <= parameters.AbsoluteTolerance) continue;
+          var seen = curve.DuplicateCurve();
+          seen.Transform(flat);
+          if (seen.GetLength() <= parameters.AbsoluteTolerance) continue;
           var parent = new HiddenLineDrawingObjectCurve(obj, pair.Item2);
           rc.m_segments.Add(new HiddenLineDrawingSegment(rc.m_segments.Count, projected, parent, HiddenLineDrawingSegment.Visibility.Visible));
         }

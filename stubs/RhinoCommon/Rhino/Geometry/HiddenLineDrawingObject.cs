@@ -6,5 +6,7 @@ namespace Rhino.Geometry
     internal HiddenLineDrawingObject(GeometryBase geometry, object tag) { Geometry = geometry; Tag = tag; }
     public GeometryBase Geometry { get; }
     public object Tag { get; }
+    /// <summary>The clipping planes that cut only this object (null: the drawing's planes).</summary>
+    internal System.Collections.Generic.List<Plane> m_clipping_planes;
   }
 }

@@ -6,5 +6,7 @@ namespace Rhino.Geometry
     internal HiddenLineDrawingObjectCurve(HiddenLineDrawingObject source, SilhouetteType type) { SourceObject = source; SilhouetteType = type; }
     public HiddenLineDrawingObject SourceObject { get; }
     public SilhouetteType SilhouetteType { get; }
+    /// <summary>The clipping plane a section curve comes from; -1 for other curves (sections are not made here).</summary>
+    public int ClippingPlaneIndex => -1;
   }
 }

@@ -22,6 +22,16 @@ namespace Rhino.Geometry
       return true;
     }
     public void AddClippingPlane(Plane plane) { m_clipping_planes.Add(plane); }
+    /// <summary>Whether section cuts hide what lies behind them (sections are not made here).</summary>
+    public bool OccludingSectionOption { get; set; }
+
+    /// <summary>Adds the geometry, cut only by the given clipping planes (the ones it takes part in); occlusion is not modelled.</summary>
+    public bool AddGeometryAndPlanes(GeometryBase geometry, Transform xform, object tag, bool occluding, IEnumerable<Plane> clippingPlanes)
+    {
+      if (!AddGeometry(geometry, xform, tag)) return false;
+      if (clippingPlanes != null) m_objects[m_objects.Count - 1].m_clipping_planes = new List<Plane>(clippingPlanes);
+      return true;
+    }
 
     /// <summary>Curves, breps, extrusions and meshes are drawn; other geometry is refused.</summary>
     public bool AddGeometry(GeometryBase geometry, Transform xform, object tag)

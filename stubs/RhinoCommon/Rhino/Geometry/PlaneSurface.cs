@@ -49,6 +49,23 @@ namespace Rhino.Geometry
       return m_plane.PointAt(x, y);
     }
     public override Vector3d NormalAt(double u, double v) { return m_plane.ZAxis; }
+    /// <summary>Turns the plane's axis of the direction over, with its extents and domain negated: the same rectangle, the normal reversed.</summary>
+    internal override bool ReverseDirection(int direction)
+    {
+      if (direction == 0)
+      {
+        m_plane = new Plane(m_plane.Origin, -m_plane.XAxis, m_plane.YAxis);
+        m_x = new Interval(-m_x.T1, -m_x.T0);
+        if (m_du.HasValue) m_du = new Interval(-m_du.Value.T1, -m_du.Value.T0);
+      }
+      else
+      {
+        m_plane = new Plane(m_plane.Origin, m_plane.XAxis, -m_plane.YAxis);
+        m_y = new Interval(-m_y.T1, -m_y.T0);
+        if (m_dv.HasValue) m_dv = new Interval(-m_dv.Value.T1, -m_dv.Value.T0);
+      }
+      return true;
+    }
     public override bool TryGetPlane(out Plane plane, double tolerance) { plane = m_plane; return m_plane.IsValid; }
     internal override IEnumerable<Point3d> DefiningPoints()
     {

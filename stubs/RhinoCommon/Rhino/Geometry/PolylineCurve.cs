@@ -81,6 +81,15 @@ namespace Rhino.Geometry
     public Point3d Point(int index) { return m_points[index]; }
     public void SetPoint(int index, Point3d point) { m_points[index] = point; }
     public Polyline ToPolyline() { return new Polyline(m_points); }
+    public override bool RemoveShortSegments(double tolerance)
+    {
+      int before = m_points.Count;
+      for (int i = m_points.Count - 1; i > 0 && m_points.Count > 2; i--)
+        if (m_points[i].DistanceTo(m_points[i - 1]) <= tolerance) m_points.RemoveAt(i == m_points.Count - 1 ? i - 1 : i);
+      if (m_points.Count == before) return false;
+      m_t = null;
+      return true;
+    }
     public override bool IsValid => base.IsValid && m_points.Count >= 2;
     public override int SpanCount => Math.Max(0, m_points.Count - 1);
     public override bool IsClosed => m_points.Count > 3 && m_points[0].DistanceTo(m_points[m_points.Count - 1]) <= RhinoMath.ZeroTolerance;

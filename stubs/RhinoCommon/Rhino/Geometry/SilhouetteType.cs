@@ -7,6 +7,8 @@ namespace Rhino.Geometry
     CreaseHidden = 512, TangentHidden = 1024, Seam = 2048, Section = 4096,
     /// <summary>The outline: where the surface turns away from the view, and its open edges.</summary>
     TypeSilhouetteOuter = Tangent | Boundary,
-    TypeCrease = Crease
+    TypeCrease = Crease,
+    /// <summary>Where a plane silhouette or a clipping plane's own outline is meant, and the outline of a section cut.</summary>
+    Plane = 8192, SectionOutline = 16384
   }
 }

@@ -186,6 +186,13 @@ namespace Rhino.Geometry
     public Surface DuplicateSurface() { return (Surface)Duplicate(); }
     /// <summary>A copy with u and v swapped; null where the surface type cannot swap them.</summary>
     public virtual Surface Transpose(bool setTransposedFlag) { return null; }
+    /// <summary>The surface with the parameter of the direction running the other way (its normal turned over): this one when in place, else a copy; null where the surface type cannot reverse.</summary>
+    public Surface Reverse(int direction, bool inPlace)
+    {
+      var surface = inPlace ? this : DuplicateSurface();
+      return surface.ReverseDirection(direction) ? surface : null;
+    }
+    internal virtual bool ReverseDirection(int direction) { return false; }
     /// <summary>Only planar rectangles have a boundary representation here.</summary>
     public virtual Brep ToBrep() { return null; }
     /// <summary>The NURBS form; null for surfaces that have none here.</summary>

@@ -5,6 +5,9 @@ namespace Rhino.UI
   {
     public static Eto.Drawing.Font NormalFont => Eto.Drawing.SystemFonts.Default();
     public static Eto.Drawing.Font BoldFont => Eto.Drawing.SystemFonts.Bold();
+    public static Eto.Drawing.Font NormalBoldFont => Eto.Drawing.SystemFonts.Bold();
+    public static Eto.Drawing.Font SmallFont => GetUiFont(Fonts.Style.Normal, Fonts.Size.Small);
+    public static Eto.Drawing.Font SmallBoldFont => GetUiFont(Fonts.Style.Bold, Fonts.Size.Small);
     public static Eto.Drawing.Font BoldHeadingFont => GetUiFont(Fonts.Style.Bold, Fonts.Size.Large);
     public static Eto.Drawing.Font HeadingFont => GetUiFont(Fonts.Style.Normal, Fonts.Size.Large);
 

@@ -31,6 +31,7 @@ namespace Rhino.DocObjects.Tables
       copy.Index = m_items.Count;
       copy.SortIndex = m_items.Count(g => !g.IsDeleted);
       copy.Document = m_doc;
+      copy.ModelSerialNumber = m_doc.RuntimeSerialNumber;
       m_items.Add(copy);
       if (pageViews != null) foreach (var page in pageViews) page?.AddToPageViewGroup(copy.Index);
       Raise(PageViewGroupTableEventType.Added, copy.Index);

@@ -54,6 +54,7 @@ namespace Rhino.DocObjects.Tables
     {
       return GetViewList((filter & Display.ViewTypeFilter.Model) != 0, (filter & Display.ViewTypeFilter.Page) != 0);
     }
+    public int PageViewCount => m_views.OfType<Display.RhinoPageView>().Count();
     public Display.RhinoPageView[] GetPageViews() { return m_views.OfType<Display.RhinoPageView>().ToArray(); }
     /// <summary>Adds the layout of the viewport id (and name) kept in the model file as a new page of the same name and
     /// size; false when the file has no such layout or the document no views.</summary>

@@ -63,6 +63,8 @@ namespace Rhino.Input.Custom
       // A single-face brep counts as a surface, as the host picks it.
       var type = obj.ObjectType;
       if (obj.Geometry is Brep b && b.Faces.Count == 1) type |= ObjectType.Surface;
+      // A brep of several faces is a polysurface.
+      else if (obj.Geometry is Brep && type.HasFlag(ObjectType.Brep)) type |= ObjectType.PolysrfFilter;
       if (GeometryFilter != ObjectType.AnyObject && GeometryFilter != ObjectType.None && (type & GeometryFilter) == 0) return false;
       if (!AttributeFilterPasses(obj.Geometry)) return false;
       return CustomGeometryFilter(obj, obj.Geometry, ComponentIndex.Unset);
@@ -79,15 +81,18 @@ namespace Rhino.Input.Custom
       return true;
     }
 
-    /// <summary>A piece of a brep typed as "object:e2" (its edge 2) or "object:f0" (its face 0), the object by id or name; null for other items.</summary>
+    /// <summary>A piece of a brep typed as "object:e2" (its edge 2) or "object:f0" (its face 0), or a SubD face ("object:f1"), the object by id or name; null for other items.</summary>
     ObjRef Piece(RhinoDoc doc, string item)
     {
       int colon = item.LastIndexOf(':');
       if (colon <= 0 || colon + 2 > item.Length || !int.TryParse(item.Substring(colon + 2), out int index) || index < 0) return null;
       char kind = char.ToLowerInvariant(item[colon + 1]);
       if (kind != 'e' && kind != 'f') return null;
-      var obj = Matching(doc, item.Substring(0, colon)).FirstOrDefault(o => o.Geometry is Brep);
+      var obj = Matching(doc, item.Substring(0, colon)).FirstOrDefault(o => o.Geometry is Brep || o.Geometry is SubD);
       if (obj == null || obj.IsDeleted || obj.IsHidden || (obj.IsLocked && !LockedObjectSelect)) return null;
+      // A SubD face is picked as itself when no brep proxy is asked for.
+      if (obj.Geometry is SubD subd)
+        return kind == 'f' && !ProxyBrepFromSubD && index < subd.Faces.Count ? new ObjRef(obj, new ComponentIndex(ComponentIndexType.SubdFace, index), null) : null;
       var brep = (Brep)obj.Geometry;
       if (kind == 'e' && index < brep.Edges.Count) return new ObjRef(obj, new ComponentIndex(ComponentIndexType.BrepEdge, index), brep.Edges[index]);
       if (kind == 'f' && index < brep.Faces.Count) return new ObjRef(obj, new ComponentIndex(ComponentIndexType.BrepFace, index), brep.Faces[index]);
@@ -116,26 +121,6 @@ namespace Rhino.Input.Custom
 
     /// <summary>When false, faces of SubD objects are picked as SubD faces; when true they would come as faces of a brep proxy, which this stand-in does not make (no SubD face is picked).</summary>
     public bool ProxyBrepFromSubD { get; set; } = true;
-
-    /// <summary>
-    /// A typed "object#index" (the object by id or name) picks a component: the face of a brep (or its edge, when the
-    /// filter takes edges and not surfaces), or the face of a SubD; null when there is no such component or the filters refuse it.
-    /// </summary>
-    ObjRef PickComponent(RhinoDoc doc, string item)
-    {
-      int hash = item.LastIndexOf('#');
-      if (hash <= 0 || !int.TryParse(item.Substring(hash + 1), out int index) || index < 0) return null;
-      var obj = Matching(doc, item.Substring(0, hash)).FirstOrDefault(o => !o.IsDeleted && !o.IsHidden && (!o.IsLocked || LockedObjectSelect));
-      if (obj == null) return null;
-      var f = GeometryFilter == ObjectType.None ? ObjectType.AnyObject : GeometryFilter;
-      ComponentIndex ci;
-      GeometryBase piece = null;
-      if (obj.Geometry is Brep b && (f & ObjectType.Surface) != 0 && index < b.Faces.Count) { ci = new ComponentIndex(ComponentIndexType.BrepFace, index); piece = b.Faces[index]; }
-      else if (obj.Geometry is Brep e && (f & ObjectType.EdgeFilter) != 0 && index < e.Edges.Count) { ci = new ComponentIndex(ComponentIndexType.BrepEdge, index); piece = e.Edges[index]; }
-      else if (obj.Geometry is SubD d && !ProxyBrepFromSubD && (f & (ObjectType.Surface | ObjectType.SubD)) != 0 && index < d.Faces.Count) ci = new ComponentIndex(ComponentIndexType.SubdFace, index);
-      else return null;
-      return CustomGeometryFilter(obj, piece ?? obj.Geometry, ci) ? new ObjRef(obj, ci, piece) : null;
-    }
 
     public GetResult Get() { return GetMultiple(1, 1); }
     public GetResult GetMultiple(int minimumNumber, int maximumNumber)
@@ -181,13 +166,6 @@ namespace Rhino.Input.Custom
             return GetResult.Object;
           }
           var found = Matching(doc, item).Where(Passes).Where(o => !m_picked.Any(p => p.ObjectId == o.Id)).ToList();
-          if (found.Count == 0 && SubObjectSelect && PickComponent(doc, item) is ObjRef component)
-          {
-            if (m_picked.Any(p => p.ObjectId == component.ObjectId && p.GeometryComponentIndex.ComponentIndexType == component.GeometryComponentIndex.ComponentIndexType && p.GeometryComponentIndex.Index == component.GeometryComponentIndex.Index))
-              return GetResult.NoResult;
-            if (maximumNumber <= 0 || m_picked.Count < maximumNumber) m_picked.Add(component);
-            return GetResult.Object;
-          }
           if (found.Count == 0) return GetResult.NoResult;
           foreach (var o in found)
           {

@@ -20,5 +20,7 @@ namespace Rhino.UI.Controls
     public ObservableCollection<Control> Items { get; }
     public Eto.Drawing.Size ItemSize { get; set; } = new Eto.Drawing.Size(32, 32);
     public Eto.Drawing.Padding ItemPadding { get; set; } = 2;
+    /// <summary>Whether the items are centred in the row (they are laid out from the left here).</summary>
+    public bool CenterAlign { get; set; } = true;
   }
 }

@@ -54,6 +54,8 @@ namespace Rhino.UI.Controls
       get { return m_value1; }
       set
       {
+        // the thumb always stands somewhere: a binding with no data yet (null) leaves it in place
+        if (!value.HasValue) return;
         if (UpdateRange && value.HasValue) { m_min = Math.Min(m_min, value.Value); m_max = Math.Max(m_max, value.Value); }
         var v = value.HasValue ? Clamp(value.Value) : (double?)null; if (v == m_value1) return; m_value1 = v; Raise();
       }

@@ -11,6 +11,8 @@ namespace Rhino.UI.Forms.ViewModels
 {
   public class PrintOptionsViewModel
   {
+    /// <summary>The serial numbers of the layouts picked in the layouts panel for the next print.</summary>
+    public static System.Collections.Generic.List<uint> LayoutsPanelSelectedPages { get; set; } = new System.Collections.Generic.List<uint>();
     public PrintOptionsViewModel()
     {
       var pdf = new PrinterDefinition { Name = "Rhino PDF", IsRhinoPdf = true, Dpi = 72 };

@@ -39,7 +39,7 @@ namespace Rhino.UI.Internal.TabPanelDialogs.RuiExplorer
     {
       if (file == null)
         return;
-      var dialog = new SaveFileDialog { Title = "Save Toolbar File As" };
+      var dialog = new Eto.Forms.SaveFileDialog { Title = "Save Toolbar File As" };
       dialog.Filters.Add(new FileFilter("RUI file", "*.rui"));
       if (dialog.ShowDialog(this) != DialogResult.Ok)
         return;

@@ -1,7 +1,7 @@
 // Stand-in for the host's toolbar file reader: reads the XML of a toolbar file (RUI) into a RuiFile.
 // <rui id alias><name/><macros><macro id><script/><tooltip/><menu_text/></macro></macros>
 // <toolbars><toolbar id><name/><item id text left right link separator><icon/><dark_icon/></item></toolbar></toolbars>
-// <menus><menu id><name/><item macro/></menu></menus></rui>
+// <menus><menu id><name/><item macro/></menu></menus><groups><group id visible><name/><toolbar id/></group></groups></rui>
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -91,6 +91,20 @@ namespace Rhino.UI.Internal.TabPanels.IO
             menu.Items.Add(macro);
         }
         file.Menus.Add(menu);
+      }
+      foreach (XmlElement e in root.SelectNodes("groups/group"))
+      {
+        var group = new RuiToolBarGroup(IdOf(e, "id", result)) { Name = Text(e, "name"), Visible = e.GetAttribute("visible") == "true" };
+        foreach (XmlElement t in e.SelectNodes("toolbar"))
+        {
+          var id = IdOf(t, "id", result);
+          var toolbar = file.Toolbars.Find(x => x.Id == id);
+          if (toolbar == null)
+            result.Messages.Add("<group> names toolbar " + id + ", which the file does not hold.");
+          else
+            group.ToolBars.Add(toolbar);
+        }
+        file.Groups.Add(group);
       }
       return file;
     }

@@ -80,6 +80,23 @@ namespace Rhino.UI.Internal.TabPanels.IO
           xml.WriteEndElement();
         }
         xml.WriteEndElement();
+        xml.WriteStartElement("groups");
+        foreach (var group in m_file.Groups)
+        {
+          xml.WriteStartElement("group");
+          xml.WriteAttributeString("id", group.Id.ToString());
+          if (group.Visible)
+            xml.WriteAttributeString("visible", "true");
+          xml.WriteElementString("name", group.Name.GetText());
+          foreach (var toolbar in group.ToolBars)
+          {
+            xml.WriteStartElement("toolbar");
+            xml.WriteAttributeString("id", toolbar.Id.ToString());
+            xml.WriteEndElement();
+          }
+          xml.WriteEndElement();
+        }
+        xml.WriteEndElement();
         xml.WriteEndElement();
       }
     }

@@ -1,0 +1,116 @@
+using System;
+using System.Linq;
+using Rhino.DocObjects;
+using Rhino.Geometry;
+using Xunit;
+
+namespace Tests
+{
+  /// <summary>The surface fillet commands of part 003 between a floor and a wall meeting along the y axis.</summary>
+  [Collection("Host commands")]
+  public class CommandsFilletTests
+  {
+    static void AddFloorAndWall(CommandsTests.Session s)
+    {
+      var floor = Brep.CreateFromCornerPoints(new Point3d(0, 0, 0), new Point3d(10, 0, 0), new Point3d(10, 10, 0), new Point3d(0, 10, 0), 0.001);
+      var wall = Brep.CreateFromCornerPoints(new Point3d(0, 0, 0), new Point3d(0, 10, 0), new Point3d(0, 10, 10), new Point3d(0, 0, 10), 0.001);
+      s.Doc.Objects.AddBrep(floor, new ObjectAttributes { Name = "floor" });
+      s.Doc.Objects.AddBrep(wall, new ObjectAttributes { Name = "wall" });
+    }
+
+    static Point3d[] Corners(Brep brep) => brep.DuplicateVertices();
+    static bool OnFloor(Brep brep) => Corners(brep).All(p => Math.Abs(p.Z) < 1e-9);
+    static bool OnWall(Brep brep) => Corners(brep).All(p => Math.Abs(p.X) < 1e-9);
+
+    [Fact]
+    public void FilletSrfAddsTheArcSurfaceAndTrimsBothSurfacesBackToIt()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        AddFloorAndWall(s);
+        // The dialog opens; the empty item accepts it.
+        s.Run("FilletSrf 2 floor wall \"\"");
+
+        var breps = s.Doc.Objects.Select(o => (Brep)o.Geometry).ToList();
+        Assert.Equal(3, breps.Count);
+        // The fillet: every corner lies on the ball's path, 2 from the line (2, y, 2).
+        var fillet = breps.Single(b => !OnFloor(b) && !OnWall(b));
+        Assert.All(Corners(fillet), p => Assert.Equal(2, new Point3d(2, p.Y, 2).DistanceTo(p), 6));
+        Assert.Equal(0, Corners(fillet).Min(p => p.Y), 6);
+        Assert.Equal(10, Corners(fillet).Max(p => p.Y), 6);
+        // The floor starts and the wall ends where the fillet touches them.
+        var floor = breps.Single(OnFloor);
+        var wall = breps.Single(OnWall);
+        Assert.Equal(2, Corners(floor).Min(p => p.X), 6);
+        Assert.Equal(2, Corners(wall).Min(p => p.Z), 6);
+      }
+    }
+
+    [Fact]
+    public void FilletSrfWithARadiusTooLargeForTheSurfacesFailsAndLeavesThemAlone()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        AddFloorAndWall(s);
+        var before = s.Doc.Objects.Select(o => o.Id).ToList();
+        s.Run("-FilletSrf 12 floor wall");
+
+        Assert.Contains("Fillet failed at the current radius.", s.Text);
+        Assert.Equal(before, s.Doc.Objects.Select(o => o.Id).ToList());
+      }
+    }
+
+    [Fact]
+    public void FilletSrfToRailRollsFromTheRailOnTheFloorToTheWall()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        AddFloorAndWall(s);
+        s.Doc.Objects.AddCurve(new LineCurve(new Point3d(3, -1, 0), new Point3d(3, 11, 0)), new ObjectAttributes { Name = "rail" });
+        // The rail pick ends with an empty item; then the floor holding it and the wall.
+        s.Run("-FilletSrfToRail rail \"\" floor wall");
+
+        var breps = s.Doc.Objects.Select(o => o.Geometry).OfType<Brep>().ToList();
+        Assert.Equal(3, breps.Count);
+        // The rail is 3 from the wall: the arc of radius 3 about (3, y, 3) meets the wall at z = 3.
+        var fillet = breps.Single(b => !OnFloor(b) && !OnWall(b));
+        Assert.All(Corners(fillet), p => Assert.Equal(3, new Point3d(3, p.Y, 3).DistanceTo(p), 6));
+        Assert.Equal(3, Corners(breps.Single(OnFloor)).Min(p => p.X), 6);
+        Assert.Equal(3, Corners(breps.Single(OnWall)).Min(p => p.Z), 6);
+      }
+    }
+
+    [Fact]
+    public void TestWireCutSDKCSCutsTheBlockInEveryCaseAndRefusesTheBadInput()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("TestWireCutSDKCS");
+
+        Assert.Contains("TestWireCutSDKCS: 10 passed, 0 failed", s.Text);
+        // The notch stops at z = 9: its plug is the slab from 9 to 10 on the side x > 10 of the line.
+        var plug = s.Doc.Objects.Select(o => (Brep)o.Geometry).Single(b => Corners(b).All(p => p.X >= 190 - 1e-9 && p.Y >= 30 - 1e-9));
+        Assert.Equal(10 * 20 * 1, plug.GetVolume(), 6);
+      }
+    }
+
+    [Fact]
+    public void ChamferSrfJoinsTheTwoSetBackLinesWithAFlatStrip()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        AddFloorAndWall(s);
+        // The typed number is the first distance; the second is asked for next.
+        s.Run("-ChamferSrf 1 3 floor wall");
+
+        var breps = s.Doc.Objects.Select(o => (Brep)o.Geometry).ToList();
+        Assert.Equal(3, breps.Count);
+        var chamfer = breps.Single(b => !OnFloor(b) && !OnWall(b));
+        var xs = Corners(chamfer).Select(p => Math.Round(p.X, 6)).Distinct().OrderBy(x => x).ToArray();
+        var zs = Corners(chamfer).Select(p => Math.Round(p.Z, 6)).Distinct().OrderBy(z => z).ToArray();
+        Assert.Equal(new[] { 0.0, 1.0 }, xs);
+        Assert.Equal(new[] { 0.0, 3.0 }, zs);
+      }
+    }
+  }
+}
