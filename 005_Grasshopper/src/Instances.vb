@@ -21,6 +21,11 @@ Namespace Grasshopper
       End Get
     End Property
 
+    ''' <summary>A new bundler of data trees into data files, as the data output component writes them.</summary>
+    Public Shared Function Interop() As Kernel.Data.GH_DataInterop
+      Return New Kernel.Data.GH_DataInterop()
+    End Function
+
     ''' <summary>Redraws the views of the active host document.</summary>
     Public Shared Sub RedrawAll()
       Dim doc As Rhino.RhinoDoc = ActiveRhinoDoc

@@ -1786,6 +1786,14 @@ namespace Rhino.Runtime.Code
     /// <inheritdoc />
     public virtual bool CanProfile => Language.Capabilities.CanTrace && CanRun && HasProfiler;
 
+    readonly IsAsyncSpecifierByText m_asyncSpecifier = new IsAsyncSpecifierByText();
+
+    /// <summary>
+    /// Whether the text flags the code async (an "// async: true" or "# async: true" line among
+    /// its first lines); not specified when it has no such line.
+    /// </summary>
+    public IsAsyncResult CheckAsync() => m_asyncSpecifier.Specify(this);
+
     internal void BeginProfile(ContextIdentity groupId)
     {
       if (string.IsNullOrEmpty(groupId.Name))

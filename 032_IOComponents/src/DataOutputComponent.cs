@@ -85,7 +85,7 @@ namespace IOComponents
 
     void DestinationClicked(object sender, EventArgs eventArgs)
     {
-      var savedialog = new Rhino.UI.SaveFileDialog
+      var savedialog = new Rhino.UI.Internal.FileDialogs.SaveFileDialog
       {
         DefaultExt = "ghdata",
         FileName = Destination,

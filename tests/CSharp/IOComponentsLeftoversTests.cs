@@ -11,7 +11,8 @@ namespace Tests
   /// <summary>
   /// The last model components of part 032 (IOComponents.gha): annotation styles and their units,
   /// centre marks, leaders, clipping participation, object render materials, texture images and
-  /// the unit system's name rule, placed in a document and solved.
+  /// the unit system's name rule, mesh sections, content details and the data output file, placed
+  /// in a document and solved.
   /// </summary>
   public class IOComponentsLeftoversTests
   {
@@ -27,6 +28,9 @@ namespace Tests
     const string ContentViewer = "{cb8a2956-f62c-47d7-8fc2-046f58a54c18}";
     const string TextureEvaluator = "{9834dbb0-5d3c-4c50-ae4f-2b52097b949d}";
     const string ExportTextureAsImage = "{e5533f6d-ccd4-409f-b53c-53c1599a9564}";
+    const string ExtractSections = "{c7126fa6-0285-4258-b61d-b0c0174cfeaf}";
+    const string ContentDetails = "{ed9fbfde-1a0d-4469-a03f-feb54ac3e5cf}";
+    const string DataOutput = "{DCD23728-8E0E-4241-94B3-7CC3985031DD}";
 
     /// <summary>Places the component with all its inputs and outputs shown (as added from its menu).</summary>
     static IGH_Component PlaceAll(string id, GH_Document document = null)
@@ -247,6 +251,76 @@ namespace Tests
       finally
       {
         System.IO.Directory.Delete(folder, true);
+      }
+    }
+
+    [Fact]
+    public void ExtractSectionsCutsAMeshAndRejectsAnotherSectioner()
+    {
+      var c = PlaceAll(ExtractSections);
+      var plane = new Plane(new Point3d(0, 0, 1), Vector3d.ZAxis);
+      Set(c, Input(c, "Clipping Plane"), new GH_ClippingPlane(new ClippingPlaneSurface(plane)));
+      Set(c, Input(c, "Objects"), new GH_Mesh(Mesh.CreateFromBox(new Box(Plane.WorldXY, new Interval(0, 4), new Interval(0, 2), new Interval(0, 3)), 2, 2, 2)));
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      // The object's geometry is the kernel's own (a friend member of its libraries).
+      var section = (Grasshopper.Rhinoceros.Model.ModelObject)Values(c, 0).Single();
+      var geometry = (IGH_Goo)typeof(Grasshopper.Rhinoceros.Model.ModelObject).GetProperty("Geometry", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(section);
+      var curve = geometry.ScriptVariable() as Curve;
+      Assert.NotNull(curve);
+      Assert.True(curve.IsClosed);
+      Assert.Equal(12.0, curve.GetLength(), 6);
+
+      Set(c, Input(c, "Clipping Plane"), new GH_Point(new Point3d(0, 0, 1)));
+      c.OnPingDocument().NewSolution(false);
+      Assert.Contains("Invalid clipping plane", Messages(c, GH_RuntimeMessageLevel.Error));
+    }
+
+    [Fact]
+    public void ContentDetailsTellsTheIdPathAndCacheOfALayer()
+    {
+      var doc = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = doc;
+      doc.Layers.Add("Walls", System.Drawing.Color.Black);
+      var id = doc.Layers.FindName("Walls").Id;
+      var c = PlaceAll(ContentDetails);
+      Set(c, 0, new Grasshopper.Rhinoceros.Model.ModelLayer(id));
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      Assert.Equal(id, (System.Guid)Output(c, "Id"));
+      Assert.Equal("Walls", Output(c, "Path").ToString());
+      Assert.False((bool)Output(c, "Cached"));
+      Assert.Equal("Walls", ((Grasshopper.Rhinoceros.ModelContent)Output(c, "Content")).Path.ToString());
+    }
+
+    [Fact]
+    public void DataOutputWritesNamedTreesToItsFile()
+    {
+      var c = Place(DataOutput);
+      c.Params.Input[0].NickName = "A";
+      Set(c, 0, 1.5, 2.5);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Contains("No destination file has been specified", Messages(c, GH_RuntimeMessageLevel.Warning));
+
+      var path = System.IO.Path.GetTempFileName();
+      try
+      {
+        c.GetType().GetProperty("Destination").SetValue(c, path);
+        c.Params.Input[0].ExpireSolution(false);
+        c.OnPingDocument().NewSolution(false);
+        Assert.Equal("", Problems(c));
+        var archive = new GH_IO.Serialization.GH_Archive();
+        Assert.True(archive.Deserialize_Binary(System.IO.File.ReadAllBytes(path)));
+        var data = archive.GetRootNode.FindChunk("Data");
+        Assert.Equal(1, data.GetInt32("TreeCount"));
+        Assert.Equal("A", data.FindChunk("Tree", 0).GetString("Name"));
+        var tree = new Grasshopper.Kernel.Data.GH_Structure<IGH_Goo>();
+        Assert.True(tree.Read(data.FindChunk("Tree", 0).FindChunk("Structure")));
+        Assert.Equal(2, tree.DataCount);
+      }
+      finally
+      {
+        System.IO.File.Delete(path);
       }
     }
 

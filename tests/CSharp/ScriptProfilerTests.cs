@@ -37,5 +37,40 @@ namespace Tests
       Assert.True((span.Max - span.Min).ToTimeSpan() >= TimeSpan.FromMilliseconds(40), span.ToString());
       Assert.Equal(TracerState.Detached, profiler.TracerState);
     }
+
+    [Fact]
+    public void EditorProfilesAsyncScript()
+    {
+      EtoPlatform.Start();
+      var rce = new RhinoCodeEditor.RCE(new RhinoCodeEditor.RCEOptions { Embedded = true });
+      try
+      {
+        var editor = rce.NewCode("// #! csharp\n// async: true\nSystem.Threading.Thread.Sleep(50);\nConsole.WriteLine(\"profiled\");\n");
+        var profiler = new QueryProfiler();
+        var query = new TimingQuery();
+        profiler.Queries.Add(query);
+        editor.Code.Profiler = profiler;
+
+        // The command is not offered by the editor yet: made and attached here.
+        var type = typeof(RhinoCodeEditor.RCE).Assembly.GetType("RhinoCodeEditor.Editor.Commands.CodeRunProfileCommand", true);
+        var command = (RhinoCodeEditor.Editor.Commands.BaseCommand)Activator.CreateInstance(type, true);
+        command.Attach(rce);
+        Assert.Equal("Profile (Async)", command.Title);
+
+        command.Execute();
+        var until = DateTime.Now.AddSeconds(30);
+        while (rce.ActiveState.CurrentState != RhinoCodeEditor.EditorState.Ready && DateTime.Now < until)
+          System.Threading.Thread.Sleep(20);
+
+        Assert.Equal(RhinoCodeEditor.EditorState.Ready, rce.ActiveState.CurrentState);
+        Assert.Contains("profiled", rce.Console.Output);
+        Assert.Empty(rce.Console.Problems);
+        Assert.Equal(TracerState.Detached, profiler.TracerState);
+      }
+      finally
+      {
+        rce.Close();
+      }
+    }
   }
 }

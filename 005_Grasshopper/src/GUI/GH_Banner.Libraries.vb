@@ -35,9 +35,17 @@ Namespace Grasshopper.GUI
         y += 18
       Next
     End Sub
-    Protected Overrides Sub OnClick(ByVal e As EventArgs)
-      MyBase.OnClick(e)
-      If Modal Then Close()
+    ''' <summary>A click on a library line shows that library's information; any other click closes the banner.</summary>
+    Protected Overrides Sub OnMouseClick(ByVal e As Windows.Forms.MouseEventArgs)
+      MyBase.OnMouseClick(e)
+      Dim row As Integer = CInt(Math.Floor((e.Y - 80) / 18))
+      If row >= 0 AndAlso row < m_libraries.Count Then
+        Using info As New GH_AssemblyInfoDialog With {.Assembly = m_libraries(row)}
+          info.ShowDialog(Me)
+        End Using
+      ElseIf Modal Then
+        Close()
+      End If
     End Sub
   End Class
 End Namespace

@@ -50,7 +50,7 @@ Namespace Grasshopper.GUI
 #Region "File menu"
     Private Sub mnuFile_DropDownOpening(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFile.DropDownOpening
       Dim isDoc As Boolean = Canvas.IsDocument
-      For Each item As ToolStripItem In New ToolStripItem() {mnuSaveDocument, mnuSaveDocumentAs, mnuSaveCopy, mnuInsertCluster, mnuDocumentProperties, mnuCreateUserObject, mnuExportHiRes, mnuDocumentFolder, mnuClose}
+      For Each item As ToolStripItem In New ToolStripItem() {mnuSaveDocument, mnuSaveDocumentAs, mnuSaveCopy, mnuInsertCluster, mnuDocumentProperties, mnuCreateUserObject, mnuExportQuick, mnuExportHiRes, mnuDocumentFolder, mnuClose}
         item.Enabled = isDoc
       Next
       mnuDocumentFolder.Enabled = isDoc AndAlso Canvas.Document.IsFilePathDefined
@@ -157,6 +157,14 @@ Namespace Grasshopper.GUI
       uo.Icon = dlg.ObjectIcon
       uo.CreateDefaultPath(True)
       uo.SaveToFile()
+    End Sub
+    Private Sub mnuExportQuick_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuExportQuick.Click
+      If Not Canvas.IsDocument Then Return
+      Dim image As New Bitmap(Canvas.Width, Canvas.Height)
+      Canvas.DrawToBitmap(image, Canvas.ClientRectangle)
+      Using dlg As New GH_QuickImageEditor With {.CanvasImage = image}
+        dlg.ShowDialog(Me)
+      End Using
     End Sub
     Private Sub mnuExportHiRes_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuExportHiRes.Click
       If Not Canvas.IsDocument OrElse Canvas.Document.ObjectCount = 0 Then Return

@@ -180,6 +180,13 @@ namespace IOComponents.Properties {
             }
         }
         
+        internal static System.Drawing.Bitmap ReferenceDetails_24x24 {
+            get {
+                object obj = ResourceManager.GetObject("ReferenceDetails_24x24", resourceCulture);
+                return ((System.Drawing.Bitmap)(obj));
+            }
+        }
+        
         internal static System.Drawing.Bitmap DataSignal_24x24 {
             get {
                 object obj = ResourceManager.GetObject("DataSignal_24x24", resourceCulture);

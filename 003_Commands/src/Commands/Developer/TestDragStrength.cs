@@ -9,7 +9,6 @@ using Rhino.UI;
 using Rhino.Display;
 using Rhino.Runtime;
 using Rhino.FileIO;
-using Rhino.NodeInCode;
 using Rhino.Ui.Internal.DockBars;
 
 namespace Commands.Commands.Developer

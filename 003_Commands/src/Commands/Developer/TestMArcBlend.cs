@@ -301,7 +301,7 @@ namespace Commands.Commands.Developer
         // Don't join if check in CurvatureAtStart failed
         Rhino.Geometry.Curve outcrv = null;
         // The joined result is simplified only when an arc radius matches the curvature where it
-        // meets the curve within SqrtEpsilon; otherwise outcrv stays null.
+        // meets the curve within SqrtEpsilon; otherwise the polycurve is added as it is.
         if ((curvature_at_start > 0 && Math.Abs(a0.Radius - 1.0 / curvature_at_start) < Rhino.RhinoMath.SqrtEpsilon)
           || (curvature_at_end > 0 && Math.Abs(a1.Radius - 1.0 / curvature_at_end) < Rhino.RhinoMath.SqrtEpsilon))
         {
@@ -323,7 +323,7 @@ namespace Commands.Commands.Developer
           }
         }
 
-        doc.Objects.Add(outcrv);
+        doc.Objects.Add(outcrv ?? pc);
         rc = Rhino.Commands.Result.Success;
         if (bReplaceCrv0)
           doc.Objects.Delete(or0, true);

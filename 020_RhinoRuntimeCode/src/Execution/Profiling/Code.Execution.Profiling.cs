@@ -43,6 +43,11 @@ namespace Rhino.Runtime.Code.Execution.Profiling
 
     IProfileData Results { get; }
 
+    /// <summary>
+    /// Queries fed by this profiler; a profiled run measures nothing without one.
+    /// </summary>
+    IQueryCollection Queries { get; }
+
     void Reset();
   }
 }

@@ -13,6 +13,8 @@ namespace Rhino.Runtime.Code.Execution.Profiling
 
     public TracerState TracerState { get; protected set; } = TracerState.Detached;
 
+    public abstract IQueryCollection Queries { get; }
+
     protected Profiler(ProfilerData dataStream)
     {
       m_dataStream = dataStream;

@@ -16,7 +16,7 @@ namespace Rhino.Runtime.Code.Execution.Profiling
     /// <summary>
     /// Queries fed by this profiler; each gets a result view over the recorded entries.
     /// </summary>
-    public IQueryCollection Queries => ((QueryProfilerData)m_dataStream).Results;
+    public override IQueryCollection Queries => ((QueryProfilerData)m_dataStream).Results;
   }
 
   /// <summary>

@@ -95,7 +95,7 @@ namespace IOComponents.Rhinoceros.Content
 		/// </summary>
 		static object FindId(RhinoDoc document, Guid id)
 		{
-			var obj = document.Manifest.FindId(id);
+			object obj = document.Manifest.FindId(id);
 			if (obj is null)
 				obj = RenderContent.FromId(document, id);
 			if (obj is null)
@@ -117,7 +117,7 @@ namespace IOComponents.Rhinoceros.Content
 
 			// Computed from the input content before any lookup, so it reflects the input and not
 			// the live content under the same id.
-			bool referenced = Grasshopper.Kernel.Types.GH_ReferencedData.IsReferencedData(modelContent);
+			bool referenced = Grasshopper.Kernel.Types.GH_GooExtensions.IsReferencedData(modelContent);
 
 			var document = Grasshopper.Instances.ActiveRhinoDoc;
 			if (document is not null && modelContent.RuntimeId(document) is Guid id)

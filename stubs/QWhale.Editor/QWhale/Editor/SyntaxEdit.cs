@@ -21,6 +21,7 @@ namespace QWhale.Editor
             CodeCompletionBox = new EditCodeCompletionBox();
             Selection = new EditSelection();
             Source = new EditSource(lines);
+            Scrolling = new EditScrolling();
         }
 
         public SyntaxEdit(IContainer container) : this()
@@ -40,6 +41,7 @@ namespace QWhale.Editor
         public EditCodeCompletionBox CodeCompletionBox { get; private set; }
         public EditSelection Selection { get; private set; }
         public EditSource Source { get; private set; }
+        public EditScrolling Scrolling { get; private set; }
         public EditLines Lines { get { return lines; } }
         public ILexer Lexer { get; set; }
         public bool Modified { get; set; }

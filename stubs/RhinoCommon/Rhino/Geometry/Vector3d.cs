@@ -47,6 +47,7 @@ namespace Rhino.Geometry
     public bool IsTiny() { return IsTiny(RhinoMath.ZeroTolerance); }
     public bool IsTiny(double tolerance) { return Math.Abs(X) <= tolerance && Math.Abs(Y) <= tolerance && Math.Abs(Z) <= tolerance; }
     public double MaximumCoordinate => Math.Max(Math.Abs(X), Math.Max(Math.Abs(Y), Math.Abs(Z)));
+    public double MinimumCoordinate => Math.Min(Math.Abs(X), Math.Min(Math.Abs(Y), Math.Abs(Z)));
 
     public bool Unitize()
     {

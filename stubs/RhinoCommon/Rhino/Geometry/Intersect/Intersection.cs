@@ -7,6 +7,17 @@ namespace Rhino.Geometry.Intersect
 {
   public static class Intersection
   {
+    /// <summary>
+    /// The factor by which callers scale the document's absolute tolerance for mesh sections: the
+    /// segment ends of neighbouring triangles meet to rounding, while mesh vertices may lie closer
+    /// together than the document tolerance, so the ends are joined within a hundredth of it.
+    /// </summary>
+    public const double MeshIntersectionsTolerancesCoefficient = 0.01;
+    /// <summary>The mesh's section by the plane, joined into polylines.</summary>
+    public static Polyline[] MeshPlane(Mesh mesh, MeshIntersectionCache cache, Plane plane, double tolerance)
+    {
+      return MeshPlane(mesh, cache, plane, tolerance, true);
+    }
     /// <summary>The parameter on the (infinite) line where it meets the plane; false when parallel.</summary>
     /// <summary>
     /// The points where the polyline passes through the mesh's triangles (quads as two), in order

@@ -47,6 +47,8 @@ namespace Rhino.Input.Custom
       if (throughBasePoint && m_base.IsValid) plane.Origin = m_base;
       return Constrain(plane, false);
     }
+    /// <summary>Holds picks to the target plane: the active construction plane.</summary>
+    public bool ConstrainToTargetPlane() { return ConstrainToConstructionPlane(false); }
     public bool Constrain(Curve curve, bool allowPickingPointOffObject) { m_constraint_curve = curve; return true; }
     /// <summary>Holds picks to the surface (to its closest point).</summary>
     public bool Constrain(Surface surface, bool allowPickingPointOffObject) { m_constraint_surface = surface; return surface != null; }

@@ -10,6 +10,8 @@ namespace Rhino.UI.Internal.FileDialogs
     public string FileName { get; set; }
     public string InitialDirectory { get; set; }
     public string Title { get; set; }
+    /// <summary>The extension (without the dot) given to a picked name that has none.</summary>
+    public string DefaultExt { get; set; }
     public bool ShowSaveDialog()
     {
       var dialog = new Eto.Forms.SaveFileDialog { Title = Title, FileName = FileName };
@@ -20,6 +22,8 @@ namespace Rhino.UI.Internal.FileDialogs
         dialog.Filters.Add(new Eto.Forms.FileFilter(parts[i], parts[i + 1].Split(';')));
       if (dialog.ShowDialog((Eto.Forms.Control)null) != Eto.Forms.DialogResult.Ok) return false;
       FileName = dialog.FileName;
+      if (!string.IsNullOrEmpty(DefaultExt) && !string.IsNullOrEmpty(FileName) && string.IsNullOrEmpty(System.IO.Path.GetExtension(FileName)))
+        FileName += "." + DefaultExt;
       return true;
     }
   }

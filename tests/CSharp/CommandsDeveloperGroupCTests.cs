@@ -1,0 +1,79 @@
+using System.Linq;
+using Rhino.Geometry;
+using Xunit;
+
+namespace Tests
+{
+  /// <summary>Developer commands of part 003 (third batch of the group), run from the host's command registry.</summary>
+  [Collection("Host commands")]
+  public class CommandsDeveloperGroupCTests
+  {
+    [Fact]
+    public void ArcBlendOfASquareCornerIsTwoArcsOfOneRadius()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // Typed picks meet the curves at their starts: (0,0,0) leaving along +X, (4,4,0) entering along +Y.
+        var a = s.Doc.Objects.AddLine(new Point3d(0, 0, 0), new Point3d(-10, 0, 0));
+        var b = s.Doc.Objects.AddLine(new Point3d(4, 4, 0), new Point3d(4, 14, 0));
+        s.Run("TestMArcBlend " + a + " " + b + " \"\"");
+        Assert.Contains("TestMArcBlend: Success", s.Text);
+        var blend = s.Doc.Objects.Select(o => o.Geometry).OfType<PolyCurve>().Single();
+        var arcs = blend.Explode().OfType<ArcCurve>().ToArray();
+        Assert.Equal(2, arcs.Length);
+        // At ratio 1 the two arcs are the halves of the quarter circle of radius 4 round (0,4,0).
+        foreach (var arc in arcs)
+          Assert.Equal(4.0, arc.Radius, 6);
+        Assert.Equal(0.0, blend.PointAtStart.DistanceTo(new Point3d(0, 0, 0)), 6);
+        Assert.Equal(0.0, blend.PointAtEnd.DistanceTo(new Point3d(4, 4, 0)), 6);
+        Assert.Equal(4.0, arcs[0].PointAtEnd.DistanceTo(new Point3d(0, 4, 0)), 6);
+      }
+    }
+
+    [Fact]
+    public void ArcBlendRadiusDifferenceSetsTheRatio()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var a = s.Doc.Objects.AddLine(new Point3d(0, 0, 0), new Point3d(-10, 0, 0));
+        // Off the quarter circle, so the ratio changes the radii.
+        var b = s.Doc.Objects.AddLine(new Point3d(6, 4, 0), new Point3d(6, 14, 0));
+        // RadiusDifference asks for the difference of the first radius less the second, then solves the ratio.
+        s.Run("TestMArcBlend " + a + " " + b + " RadiusDifference 2 \"\"");
+        var arcs = s.Doc.Objects.Select(o => o.Geometry).OfType<PolyCurve>().Single().Explode().OfType<ArcCurve>().ToArray();
+        Assert.True(System.Math.Abs(arcs[0].Radius - arcs[1].Radius - 2.0) < 1e-6, s.Text);
+        Assert.DoesNotContain("Unable to achieve", s.Text);
+      }
+    }
+
+    [Fact]
+    public void OSnapTogglesStoreTheButtonSettingsAndRefreshOpenPanels()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var ps = Rhino.PersistentSettings.RhinoAppSettings;
+        var panel = new Rhino.UI.DialogPanels.SelectionFilterUi();
+        // Each option is stored as it is chosen; Enter ends the loop.
+        s.Run("TestOSnapToggles OSnapIconSize=24 FilterDisplay=IconOnly FilterCheckedColor=On \"\"");
+        Assert.Contains("TestOSnapToggles: Success", s.Text);
+        Assert.Equal(24, ps.GetInteger("OSnapIconSize", 0));
+        Assert.Equal("IconOnly", ps.GetString("SelectionFilterButtonDisplay", ""));
+        Assert.Equal("IconOnly", panel.ButtonDisplay);
+        Assert.NotNull(panel.CheckedColor);
+        ps.DeleteItem("OSnapIconSize");
+        ps.DeleteItem("SelectionFilterButtonDisplay");
+        ps.DeleteItem("SelectionFilterUseCheckedColor");
+      }
+    }
+
+    [Fact]
+    public void DragStrengthTestCommandRuns()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("TestETODragStrength");
+        Assert.Contains("TestETODragStrength: Success", s.Text);
+      }
+    }
+  }
+}
