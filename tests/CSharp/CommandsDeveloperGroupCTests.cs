@@ -75,5 +75,22 @@ namespace Tests
         Assert.Contains("TestETODragStrength: Success", s.Text);
       }
     }
+
+    [Fact]
+    public void TopRowButtonsSizeFormStoresTheSliderValue()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var ps = Rhino.PersistentSettings.RhinoAppSettings;
+        ps.DeleteItem("TopRowButtonsSize");
+        s.Run("SetTopRowButtonsSize");
+        Assert.Contains("SetTopRowButtonsSize: Success", s.Text);
+        var form = Eto.Forms.Application.Instance.Windows.OfType<Commands.Commands.Developer.TopRowButtonsForm>().Last();
+        // The slider takes the stored size, 16 when unset, and writes it back as a whole number.
+        Assert.Equal(16, ps.GetInteger("TopRowButtonsSize", 0));
+        form.Close();
+        ps.DeleteItem("TopRowButtonsSize");
+      }
+    }
   }
 }
