@@ -42,7 +42,7 @@ namespace Rhino.Geometry
       return g;
     }
 
-    /// <summary>The values of all basis functions at t (Cox-de Boor).</summary>
+    /// <summary>The values of all basis functions at t (Cox-de Boor), t clamped to the domain.</summary>
     public static double[] Basis(double[] knots, int order, double t)
     {
       int n = PointCount(knots, order), p = order - 1;
@@ -50,29 +50,7 @@ namespace Rhino.Geometry
       U[0] = knots[0];
       Array.Copy(knots, 0, U, 1, knots.Length);
       U[U.Length - 1] = knots[knots.Length - 1];
-      double t0 = U[p], t1 = U[n];
-      t = Math.Max(t0, Math.Min(t1, t));
-      int span = p;
-      while (span < n - 1 && t >= U[span + 1]) span++;
-      var N = new double[p + 1];
-      N[0] = 1;
-      var left = new double[p + 1]; var right = new double[p + 1];
-      for (int j = 1; j <= p; j++)
-      {
-        left[j] = t - U[span + 1 - j]; right[j] = U[span + j] - t;
-        double saved = 0;
-        for (int r = 0; r < j; r++)
-        {
-          double den = right[r + 1] + left[j - r];
-          double temp = den == 0 ? 0 : N[r] / den;
-          N[r] = saved + right[r + 1] * temp;
-          saved = left[j - r] * temp;
-        }
-        N[j] = saved;
-      }
-      var all = new double[n];
-      for (int j = 0; j <= p; j++) all[span - p + j] = N[j];
-      return all;
+      return Curve.Basis(U, p, n, Math.Max(U[p], Math.Min(U[n], t)));
     }
 
     /// <summary>Control values (rows of doubles) whose spline passes through the values at the Greville abscissae.</summary>

@@ -512,7 +512,7 @@ namespace Rhino.Geometry
       for (int i = 0; i < nc.Knots.Count; i++) nc.Knots[i] = U[i + 1];
       return nc;
     }
-    static double[] Basis(double[] U, int p, int n, double t)
+    internal static double[] Basis(double[] U, int p, int n, double t)
     {
       var N = new double[n];
       if (t >= U[n]) { N[n - 1] = 1; return N; }
