@@ -115,7 +115,7 @@ namespace Tests
       var box = Brep.CreateFromBox(new BoundingBox(new Point3d(0, 0, 0), new Point3d(4, 4, 4)));
       var c = Solve(FilletEdge, box, 0, 0, new object[] { 3, 5, 3 }, new object[] { 1.0, 2.0, 4.0 });
       Assert.Contains("Edges may only be filleted once.", Messages(c, GH_RuntimeMessageLevel.Remark));
-      // Filleting is not computed by the host stand-in: the shape comes out as it went in.
+      // A radius of 4 takes the whole width of the box's faces, so no fillet is made: the shape comes out as it went in.
       Assert.Contains("Fillet edge operation failed.", Messages(c, GH_RuntimeMessageLevel.Warning));
       Assert.Equal(6, ((Brep)Values(c, 0).Single()).Faces.Count);
     }

@@ -66,6 +66,9 @@ namespace Tests
         Assert.Contains("profiled", rce.Console.Output);
         Assert.Empty(rce.Console.Problems);
         Assert.Equal(TracerState.Detached, profiler.TracerState);
+        // The run is recorded, so the editor offers the command that needs results.
+        Assert.Equal(1, profiler.Results.GetRunCount());
+        Assert.True(rce.GetCommand("editor.resetProfilerResults").Enabled);
       }
       finally
       {

@@ -459,4 +459,42 @@ Public Class GrasshopperEditorMenuTests
       preferences.Close()
     End Try
   End Sub
+  <Fact>
+  Public Sub UpgradeComponentsReplacesObsoleteObjectsByTheirNewerVersion()
+    Dim ed As GH_DocumentEditor = Editor()
+    Dim p As IGH_Param() = NewChain(ed)
+    Dim doc As GH_Document = Canvas.Document
+    Dim old As New Grasshopper.Kernel.Components.GH_FlattenTreeComponent_OBSOLETE()
+    old.Attributes.Pivot = New PointF(200, 250)
+    doc.AddObject(old, False)
+    old.Params.Input(0).AddSource(p(0))
+    Click(ed, "mnuUpgradeComponents")
+    Assert.DoesNotContain(doc.Objects, Function(o) TypeOf o Is Grasshopper.Kernel.Components.GH_FlattenTreeComponent_OBSOLETE)
+    Dim upgraded = doc.Objects.OfType(Of Grasshopper.Kernel.Components.GH_FlattenTreeComponent)().Single()
+    Assert.Equal({"Data", "Path"}, upgraded.Params.Input.Select(Function(i) i.Name).ToArray())
+    Assert.Equal(1, upgraded.Params.Input(0).SourceCount)
+    Assert.Equal("1 components upgraded", ed.StatusBarEvent.Message)
+  End Sub
+  <Fact>
+  Public Sub DocumentFolderItemOpensTheFolderOfASavedDocumentOnly()
+    Dim ed As GH_DocumentEditor = Editor()
+    Click(ed, "mnuNewDocument")
+    Dim all As IEnumerable(Of ToolStripItem) = MenuItems(ed.Controls.OfType(Of MenuStrip)().Single().Items)
+    Dim fileMenu As ToolStripMenuItem = DirectCast(all.Single(Function(i) i.Name = "mnuFile"), ToolStripMenuItem)
+    Dim item As ToolStripItem = all.Single(Function(i) i.Name = "mnuDocumentFolder")
+    fileMenu.ShowDropDown()
+    Assert.False(item.Enabled)
+    fileMenu.HideDropDown()
+    Dim folder As String = Path.Combine(Path.GetTempPath(), "docfolder_" & Guid.NewGuid().ToString("N"))
+    Canvas.Document.FilePath = Path.Combine(folder, "saved.gh")
+    Try
+      fileMenu.ShowDropDown()
+      Assert.True(item.Enabled)
+      item.PerformClick()
+      fileMenu.HideDropDown()
+      Assert.True(Directory.Exists(folder))
+    Finally
+      If Directory.Exists(folder) Then Directory.Delete(folder)
+    End Try
+  End Sub
 End Class

@@ -197,4 +197,41 @@ Public Class SurfaceComponentsTests
     Assert.Contains("Capping algorithm failed", Messages(failed, GH_RuntimeMessageLevel.Error))
   End Sub
 
+  <Fact>
+  Public Sub MeshSurfaceUVGivesOneQuadPerGridCell()
+    ' A 4 x 2 plane surface with U Count 3 and V Count 2: 6 quads on a 4 x 3 grid of vertices.
+    Dim srf As New GH_Surface(New PlaneSurface(Plane.WorldXY, New Interval(0, 4), New Interval(0, 2)))
+    Dim mesh As Mesh = CType(Values(Solve("{58CF422F-19F7-42f7-9619-FC198C51C657}", srf, New GH_Integer(3), New GH_Integer(2)), 0).Single(), Mesh)
+    Assert.Equal(6, mesh.Faces.Count)
+    Assert.Equal(12, mesh.Vertices.Count)
+    ' Vertices go row by row along V for each U step: the last one is the far corner.
+    Assert.Equal(New Point3f(4, 2, 0), mesh.Vertices(11))
+    ' Equalized spans on a flat surface give the same grid.
+    Dim equal As Mesh = CType(Values(Solve("{58CF422F-19F7-42f7-9619-FC198C51C657}", srf, New GH_Integer(3), New GH_Integer(2), Nothing, New GH_Boolean(True)), 0).Single(), Mesh)
+    Assert.Equal(6, equal.Faces.Count)
+    Assert.Equal(4.0, equal.Vertices(11).X, 4) : Assert.Equal(2.0, equal.Vertices(11).Y, 4)
+    ' A count below one gives no mesh.
+    Assert.Empty(Values(Solve("{58CF422F-19F7-42f7-9619-FC198C51C657}", srf, New GH_Integer(0), New GH_Integer(2)), 0))
+  End Sub
+
+  <Fact>
+  Public Sub SurfaceDomainGivesTheUAndVDomains()
+    Dim srf As New GH_Surface(New PlaneSurface(Plane.WorldXY, New Interval(0, 4), New Interval(0, 2)))
+    Dim domain As UVInterval = CType(Values(Solve("{304536C6-A5BE-46c3-8DFC-392382DD35D6}", srf), 0).Single(), UVInterval)
+    Assert.Equal(New Interval(0, 4), domain.U)
+    Assert.Equal(New Interval(0, 2), domain.V)
+  End Sub
+
+  <Fact>
+  Public Sub SurfaceDomainReportsAReferencedSurfaceThatFailsToLoad()
+    ' The surface refers to an object the host document (made after the definition, so the
+    ' definition follows it) does not hold.
+    Dim document As New GH_Document() With {.Enabled = True}
+    Rhino.RhinoDoc.ActiveDoc = New Rhino.RhinoDoc()
+    Dim component As IGH_Component = Place("{304536C6-A5BE-46c3-8DFC-392382DD35D6}", document, New GH_Surface(Guid.NewGuid()))
+    document.NewSolution(False)
+    Assert.Equal("Surface geometry failed to load", Messages(component, GH_RuntimeMessageLevel.Error))
+    Assert.Empty(Values(component, 0))
+  End Sub
+
 End Class

@@ -147,7 +147,7 @@ namespace Commands.Commands
 
     /// <summary>
     /// Turns the two check boxes into a single mode. Border takes priority and clears copy;
-    /// otherwise copy picks CopyFaces over MoveFaces.
+    /// otherwise copy picks CopyFaces over Extract (which moves the faces out).
     /// </summary>
     void ModeChanged()
     {
@@ -165,7 +165,7 @@ namespace Commands.Commands
       else
       {
         m_make_copy_box.Enabled = true;
-        model.Mode = m_make_copy_box.Checked.GetValueOrDefault() ? CommandMode.CopyFaces : CommandMode.MoveFaces;
+        model.Mode = m_make_copy_box.Checked.GetValueOrDefault() ? CommandMode.CopyFaces : CommandMode.Extract;
       }
     }
   }

@@ -6,6 +6,7 @@ using Eto.Forms;
 
 using Rhino;
 using Rhino.UI;
+using Rhino.Resources;
 
 using Yak;
 using Commands.ViewModels;

@@ -1674,6 +1674,12 @@ Namespace Grasshopper.Kernel
                 iParam.Access = access
                 Return ParamCount - 1
             End Function
+            Public Function AddInterval2DParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
+                Dim iParam As New Param_Interval2D()
+                RegisterParam(iParam, name, nickname, description)
+                iParam.Access = access
+                Return ParamCount - 1
+            End Function
             Public Function AddGeometryParameter(ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal access As GH_ParamAccess) As Integer
                 Dim iParam As New Param_Geometry()
                 RegisterParam(iParam, name, nickname, description)

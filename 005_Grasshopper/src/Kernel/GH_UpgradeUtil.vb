@@ -337,9 +337,8 @@ Namespace Grasshopper.Kernel
           DirectCast(newComponent, IGH_VariableParameterComponent).VariableParameterMaintenance()
         End If
       End If
-      ' Attributes are created after the parameters are in place, and the layout is expired so it
-      ' is rebuilt around them.
-      newComponent.CreateAttributes()
+      ' The attributes made by the component's constructor stay (the moved parameters were linked
+      ' to them as they registered); the layout is expired so it is rebuilt around them.
       newComponent.Attributes.Pivot = oldComponent.Attributes.Pivot
       newComponent.Attributes.ExpireLayout()
       doc.DestroyAttributeCache()

@@ -3,7 +3,7 @@ using System.Threading.Tasks;
 
 namespace Rhino.Runtime.Code.Editing
 {
-  public abstract class TemplateEditContext<TWidget> : ITemplateEditContext where TWidget : class
+  public abstract class TemplateEditContext<TWidget> : ITemplateEditContext<TWidget> where TWidget : class
   {
     #region IEditContext impl
     public EditorIdentity Id { get; }
@@ -30,10 +30,11 @@ namespace Rhino.Runtime.Code.Editing
     #region IEditContext impl
     public abstract void ApplyEdits();
     public abstract TWidget GetWidget();
+    public TWidget Control => GetWidget();
     /// <summary>
     /// Returns null when the widget is not a TW, rather than throwing.
     /// </summary>
-    TW IEditContext.GetWidget<TW>() => GetWidget() as TW;
+    public TW GetWidget<TW>() where TW : class => GetWidget() as TW;
     /// <summary>
     /// Stores the theme before calling OnThemeChanged so overrides read the new value. The returned
     /// task is already complete.
@@ -44,6 +45,7 @@ namespace Rhino.Runtime.Code.Editing
       OnThemeChanged();
       return Task.CompletedTask;
     }
+    public EditorTheme Theme { get => m_theme; set => SetTheme(value); }
     #endregion
 
     protected void OnEdited()

@@ -15,6 +15,7 @@ namespace Rhino.Runtime.Code.Editing
     public LanguageSpec LanguageSpec { get; protected set; }
     public Guid Id { get; protected set; }
     public string Title { get; protected set; }
+    public string Description { get; protected set; }
     public string Text { get; protected set; }
     public Uri Uri { get; protected set; }
     public string EnvironId { get; protected set; }
@@ -25,14 +26,6 @@ namespace Rhino.Runtime.Code.Editing
     public string Signature => this.ComputeSignature();
     #endregion signature
 
-    /// <summary>
-    /// Language and storage are not available from template properties. Even the Try variants throw
-    /// instead of returning false.
-    /// </summary>
-    ILanguage ICode.GetLanguage() => throw new NotSupportedException();
-    IStorage ICode.GetStorage() => throw new NotSupportedException();
-    bool ICode.TryGetLanguage(out ILanguage language) => throw new NotSupportedException();
-    bool ICode.TryGetStorage(out IStorage storage) => throw new NotSupportedException();
     /// <summary>
     /// A null other sorts first. An empty Title makes this sort before any other.
     /// </summary>

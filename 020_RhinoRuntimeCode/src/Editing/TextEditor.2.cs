@@ -48,7 +48,7 @@ public abstract class TextEditor<TWidget, TCode> : ITextEditor where TWidget : c
         m_hasSupport = (m_support != null);
     }
 
-    TW? ITextEditor.GetWidget<TW>() => GetWidget() as TW;
+    TW? ITextEditor.GetWidget<TW>() where TW : class => GetWidget() as TW;
     public abstract TWidget GetWidget();
 
 

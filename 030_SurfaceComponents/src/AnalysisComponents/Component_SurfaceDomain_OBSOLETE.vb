@@ -1,8 +1,7 @@
 Imports Grasshopper.Kernel
 Imports Grasshopper.Kernel.Types
 
-Imports RMA.OpenNURBS
-Imports RMA.OpenNURBS.Extensions
+Imports Rhino.Geometry
 
 Namespace SurfaceComponents.AnalysisComponents
   ''' <summary>
@@ -10,39 +9,39 @@ Namespace SurfaceComponents.AnalysisComponents
   ''' its fixed GUID keeps existing documents loading it.
   ''' </summary>
   Public Class Component_SurfaceDomain_OBSOLETE
-    Inherits EH_Component
+    Inherits GH_Component
 
     Public Sub New()
       MyBase.New("Surface domain [OBSOLETE]", "Dom", "Retrieve the surface domain in {u} and {v} directions. Note that 2D interval parameter automatically cast from surfaces already", "Surface", "Analysis")
     End Sub
 
-    Public Overrides ReadOnly Property ExposeInUI() As Boolean
+    Public Overrides ReadOnly Property Exposure() As GH_Exposure
       Get
-        Return False
+        Return GH_Exposure.hidden
       End Get
     End Property
 
-    Protected Overrides Sub RegisterInputParams(ByVal pManager As EH_InputParamManager)
-      pManager.Register_SurfaceParam("Surface", "S", "Surface for domain retrieval", False)
+    Protected Overrides Sub RegisterInputParams(ByVal pManager As GH_InputParamManager)
+      pManager.AddSurfaceParameter("Surface", "S", "Surface for domain retrieval", GH_ParamAccess.item)
     End Sub
 
-    Protected Overrides Sub RegisterOutputParams(ByVal pManager As EH_OutputParamManager)
-      pManager.Register_2DIntervalParam("Domain", "D", "Domain in u and v directions")
+    Protected Overrides Sub RegisterOutputParams(ByVal pManager As GH_OutputParamManager)
+      pManager.AddInterval2DParameter("Domain", "D", "Domain in u and v directions", GH_ParamAccess.item)
     End Sub
 
-    Protected Overrides Sub SolveInstance(ByVal iData As IEH_DataAccess)
-      Dim surfaceIn As EH_Surface = Nothing
-      If Not iData.GetData(Of EH_Surface)(0, surfaceIn) Then Return
+    Protected Overrides Sub SolveInstance(ByVal iData As IGH_DataAccess)
+      Dim surfaceIn As GH_Surface = Nothing
+      If Not iData.GetData(Of GH_Surface)(0, surfaceIn) Then Return
 
       ' Surface is read only after the geometry has loaded. A failed load is reported as an error
       ' and produces no output.
       If Not surfaceIn.LoadGeometry Then
-        Me.AddRuntimeMessage(EH_RuntimeMessageLevel.Error, "Surface geometry failed to load")
+        Me.AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Surface geometry failed to load")
         Return
       End If
 
-      Dim _surface As OnSurface = surfaceIn.Surface
-      Dim _domain As New EH_Interval2D(_surface.Domain(0), _surface.Domain(1))
+      Dim _surface As Surface = surfaceIn.Face
+      Dim _domain As New UVInterval(_surface.Domain(0), _surface.Domain(1))
       iData.SetData(0, _domain)
     End Sub
 
@@ -52,7 +51,7 @@ Namespace SurfaceComponents.AnalysisComponents
       End Get
     End Property
 
-    Public Overrides ReadOnly Property Icon_24x24() As System.Drawing.Bitmap
+    Protected Overrides ReadOnly Property Icon() As System.Drawing.Bitmap
       Get
         Return Nothing
       End Get

@@ -14,7 +14,9 @@ namespace Rhino
 
     public static LengthUnit None => new LengthUnit(UnitSystem.None, 0, null);
     public static LengthUnit Unset => new LengthUnit(UnitSystem.Unset, RhinoMath.UnsetValue, null);
-    public static LengthUnit Millimeters => FromKnownUnitSystem(UnitSystem.Millimeters);
+    static LengthUnit s_millimeters = FromKnownUnitSystem(UnitSystem.Millimeters);
+    /// <summary>Returned by reference, so that it can be handed to the by-reference functions below.</summary>
+    public static ref LengthUnit Millimeters => ref s_millimeters;
     public static LengthUnit Meters => FromKnownUnitSystem(UnitSystem.Meters);
     public static LengthUnit Inches => FromKnownUnitSystem(UnitSystem.Inches);
     public static LengthUnit Feet => FromKnownUnitSystem(UnitSystem.Feet);
@@ -49,9 +51,12 @@ namespace Rhino
       return nearest;
     }
     public bool IsSet => m_system != UnitSystem.Unset && m_system != UnitSystem.None;
+    public static bool IsNone(ref LengthUnit unit) { return unit.m_system == UnitSystem.None; }
+    public static bool IsUnset(ref LengthUnit unit) { return unit.m_system == UnitSystem.Unset; }
 
     /// <summary>The factor that converts lengths in one unit to the other (1 when either has no size).</summary>
-    public static double Scale(LengthUnit from, LengthUnit to)
+    /// <remarks>The units are taken by reference (read only), so callers may hand them over with <c>ref</c>.</remarks>
+    public static double Scale(in LengthUnit from, in LengthUnit to)
     {
       if (!(from.m_meters > 0) || !(to.m_meters > 0)) return 1.0;
       return from.m_meters / to.m_meters;

@@ -26,16 +26,21 @@ namespace Rhino
     /// <summary>The application's settings hold the package manager's section of its options.</summary>
     static PersistentSettings NewAppSettings()
     {
-      var settings = new PersistentSettings();
+      // Under a root node, as the host keeps them with the plug-ins' settings.
+      var settings = new PersistentSettings().AddChild("Application");
       settings.AddChild("Options").AddChild("PackageManager");
       return settings;
     }
 
     public PersistentSettings AddChild(string key)
     {
-      if (!m_children.TryGetValue(key, out var child)) m_children[key] = child = new PersistentSettings();
+      if (!m_children.TryGetValue(key, out var child)) m_children[key] = child = new PersistentSettings { Parent = this };
       return child;
     }
+    /// <summary>The settings these are a child of; null for a root.</summary>
+    public PersistentSettings Parent { get; private set; }
+    /// <summary>Writes the settings out; the stand-in keeps them in memory for the session, so there is no file to write.</summary>
+    public void WriteSettingsHelper(bool shuttingDown, bool writeAll, bool force) { }
     readonly HashSet<string> m_hidden = new HashSet<string>();
     /// <summary>Keeps the setting out of the settings pages.</summary>
     public void HideSettingFromUserInterface(string key) { m_hidden.Add(key); }

@@ -57,7 +57,7 @@ namespace Commands.Commands.Developer
             Rhino.RhinoDoc.ActiveDoc.Views.Redraw();
         }
 
-        protected override bool OnMouseDown(MouseState args)
+        protected override void OnMouseDown(MouseState args)
         {
             // Each click flips the icon between the star and the smiley, starting from the star
             // set in the constructor.
@@ -70,7 +70,7 @@ namespace Commands.Commands.Developer
             Rhino.RhinoDoc.ActiveDoc.Views.Redraw();
             // The redraw above is needed because changing the SVG alone does not repaint the
             // viewports.
-            return base.OnMouseDown(args);
+            base.OnMouseDown(args);
         }
 
         protected override void OnDraw(Rhino.Display.DrawEventArgs args)

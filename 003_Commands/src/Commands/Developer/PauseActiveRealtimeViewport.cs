@@ -33,7 +33,7 @@ namespace Commands.Commands.Developer
       var res = go.CommandResult();
 
       // Only an option pick or Enter acts; a cancel or any other result ends with Nothing.
-      if (res == Result.Success && (go.Result() == Rhino.Input.GetResult.Option || go.Result() == Rhino.Input.GetResult.Nothing))
+      if ((res == Result.Success || res == Result.Nothing) && (go.Result() == Rhino.Input.GetResult.Option || go.Result() == Rhino.Input.GetResult.Nothing))
       {
         // Pressing Enter selects no option, so it falls back to the toggle index and Toggle
         // becomes the default action.

@@ -8,6 +8,7 @@ using Rhino.Geometry;
 using Rhino.Input;
 using Rhino.Input.Custom;
 using static Rhino.PersistentSettings;
+using RhinoAppSettings = Rhino.RhinoAppSettings;
 using Rhino.Render;
 using Rhino.UI;
 using Color = System.Drawing.Color;

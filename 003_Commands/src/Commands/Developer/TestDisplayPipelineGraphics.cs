@@ -213,6 +213,11 @@ namespace Commands.Commands.Developer
       throw new NotImplementedException();
     }
 
+    public void UnhandleEvent(string id)
+    {
+      throw new NotImplementedException();
+    }
+
     public void Initialize()
     {
       throw new NotImplementedException();

@@ -5,6 +5,7 @@ using Rhino.Commands;
 using Rhino.Input;
 using Rhino.Input.Custom;
 using Rhino.UI;
+using SaveFileDialog = Rhino.UI.Internal.FileDialogs.SaveFileDialog;
 
 namespace Commands.Commands.Developer
 {

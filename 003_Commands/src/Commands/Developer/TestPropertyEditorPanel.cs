@@ -6,6 +6,7 @@ using Rhino.UI;
 using Rhino.UI.Controls;
 using Rhino.UI.DialogPanels;
 using Rhino.UI.Forms;
+using Commands.UI.DocumentProperties;
 using Control = Eto.Forms.Control;
 using DropDown = Eto.Forms.DropDown;
 

@@ -7,6 +7,7 @@ using Rhino;
 using Rhino.Display;
 using Rhino.Runtime;
 using Rhino.UI;
+using Rhino.Resources;
 
 namespace Commands.Commands.Layouts
 {

@@ -12,7 +12,6 @@ using Rhino.DocObjects;
 using Rhino.Geometry;
 using Rhino.Input;
 using Rhino.Input.Custom;
-using static Rhino.PersistentSettings;
 using Rhino.Resources;
 using Rhino.UI;
 using Rhino.UI.Controls;
@@ -719,7 +718,8 @@ namespace Commands.Commands.TestCommands
         foreach (var grip in grips)
         {
           // Grips that map to no curve CV are skipped.
-          if (grip.GetCurveCVIndices(out var cvIndices) == 0)
+          int[] cvIndices = null;
+          if (grip.GetCurveCVIndices(ref cvIndices) == 0)
             continue;
           foreach (var idx in cvIndices)
           {

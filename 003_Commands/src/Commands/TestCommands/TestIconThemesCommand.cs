@@ -10,12 +10,13 @@ using Rhino;
 using Rhino.Commands;
 using Rhino.UI;
 using Command = Rhino.Commands.Command;
-using SaveFileDialog = Rhino.UI.SaveFileDialog;
+using SaveFileDialog = Rhino.UI.Internal.FileDialogs.SaveFileDialog;
 using OpenFileDialog = Rhino.UI.OpenFileDialog;
-using TabPanels = Rhino.UI.Internal.TabPanels;
 
 namespace Commands.Commands.TestCommands
 {
+  // Inside the namespace, so the alias is found before the plug-in's own Commands.Commands.TabPanels.
+  using TabPanels = Rhino.UI.Internal.TabPanels;
   [CommandStyle(Style.Hidden)]
   public class TestIconThemesCommand : Command
   {

@@ -13,9 +13,7 @@ using Rhino.UI.Forms;
 using System.IO.Compression;
 using Eto.Forms;
 using Rhino.Render;
-using Rhino.Render.ChangeQueue;
 using Rhino.UI.Controls;
-using Rhino.UI.OpenNurbsIO;
 
 namespace Commands.Commands.TestCommands
 {

@@ -14,6 +14,7 @@ using System.ComponentModel;
 using System.Drawing;
 using System.Drawing.Text;
 using System.IO;
+using OpenFileDialog = Eto.Forms.OpenFileDialog;
 
 namespace Commands.Commands.TestCommands
 {

@@ -67,7 +67,7 @@ Partial Public MustInherit Class GH_GeometricGoo(Of T)
       ' A duplicate is stored so later edits to the caller's geometry never reach this holder. The
       ' reference is dropped because the value no longer matches any document object.
       m_value = GH_Convert.DuplicateGeometry(Value)
-      m_reference = Nothing  'Any reference must also be removed
+      ReferenceID = Nothing  'Any reference must also be removed
     End Set
 
   End Property
@@ -84,7 +84,7 @@ Partial Public MustInherit Class GH_GeometricGoo(Of T)
   Public Overridable ReadOnly Property IsReferencedGeometry As Boolean Implements IGH_GeometricGoo.IsReferencedGeometry
     Get
       ' A reference exists exactly when the id is not Guid.Empty.
-      Return (m_reference <> Guid.Empty)
+      Return (ReferenceID <> Guid.Empty)
     End Get
   End Property
 

@@ -22,6 +22,13 @@ Namespace Grasshopper.Rhinoceros.Drafting
       ByOutputLayers
       BySourceLayers
       ByInputObjects
+      ' The same values under the names the drafting components use.
+      OutputLayers = ByOutputLayers
+      SourceLayers = BySourceLayers
+      InputObjects = ByInputObjects
+      Output = ByOutputLayers
+      Source = BySourceLayers
+      [Object] = ByInputObjects
     End Enum
 
 #End Region

@@ -464,7 +464,9 @@ Namespace Grasshopper.Rhinoceros.Render
     End Sub
     Friend Function PushReference(context As PushContentContext, material As Material) As Boolean
 
-      If Attribs.RenderMaterial Is Nothing Then
+      ' The default material is never written to the table (see SubPushContent), so it is copied
+      ' as the host's default material, as an unset one is.
+      If Attribs.RenderMaterial Is Nothing OrElse Id = [Default].Id Then
         material.CopyFrom(Material.DefaultMaterial)
         If Path.IsDefault Then
           material.Name = CStr(Path)

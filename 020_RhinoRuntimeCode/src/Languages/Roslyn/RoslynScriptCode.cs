@@ -124,7 +124,12 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
         inputs[name] = context.Inputs.Get(name);
       var outputs = new Dictionary<string, object>();
 
+      // A traced run (profile, debug) records the call of the script method and its return.
+      var frameId = new ExecFrameId(m_entry);
+      var threadId = new ExecThreadId(System.Threading.Thread.CurrentThread);
+      m_tracer?.Trace(new ExecFrameWithScope(context.Id, threadId, frameId, CodeReference.Empty, ExecEvent.Call, ExecException.Empty));
       m_entry.Invoke(null, new object[] { inputs, outputs });
+      m_tracer?.Trace(ExecFrame.OnReturn(context.Id, threadId, frameId, CodeReference.Empty, ExecException.Empty));
 
       foreach (var output in outputs)
         context.Outputs.Set(output.Key, output.Value);
@@ -192,8 +197,9 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
 
     protected override void BeginStreams(RunContext context) { }
     protected override void EndStreams(RunContext context) { }
-    protected override void BeginTrace(IExecTracer tracer) { }
-    protected override void EndTrace() { }
+    IExecTracer m_tracer;
+    protected override void BeginTrace(IExecTracer tracer) => m_tracer = tracer;
+    protected override void EndTrace() => m_tracer = null;
 
     /// <summary>
     /// Splits the script into its import lines (kept at the top of the source) and its body.

@@ -123,7 +123,7 @@ namespace IOComponents.Rhinoceros.Display
         /// <summary>
         /// Whether the item should be included when executing a render. If false, it will not display at all while executing a render.
         /// </summary>
-        private bool IncludeInRender { get; set; } = true;
+        public bool IncludeInRender { get; set; } = true;
 
         private RhinoDoc RhinoDocument;
 
@@ -139,11 +139,11 @@ namespace IOComponents.Rhinoceros.Display
         #region overrides
         public Component_CustomPreview()
             : base(
-                name: "Custom Preview (WIP)",
-                nickname: "Preview",
-                description: "Allows for customized geometry previews",
-                category: "Display",
-                subCategory: "Preview")
+                "Custom Preview (WIP)",
+                "Preview",
+                "Allows for customized geometry previews",
+                "Display",
+                "Preview")
         { }
 
         public override Guid ComponentGuid => new Guid("{1E345F62-692C-4900-9B65-3885863FD9E4}");
@@ -174,6 +174,8 @@ namespace IOComponents.Rhinoceros.Display
 
         private bool HasDisplayItems => _DisplayItems.Count > 0;
         private IEnumerable<PreviewItem> DisplayItems => _DisplayItems;
+        IEnumerable<Grasshopper.Kernel.Components.GH_CustomPreviewItem> IGH_CustomPreviewObject.DisplayItems =>
+            _DisplayItems.Select(x => new Grasshopper.Kernel.Components.GH_CustomPreviewItem { Geometry = x.Geometry, Colour = x.Pen?.Color ?? x.DisplayMaterial.Diffuse, Shader = x.DisplayMaterial, RenderMaterial = x.RenderMaterial });
 
         private IEnumerable<PreviewItem> WireframeItems => OpaqueWires.Concat(TransparentWires);
 
@@ -269,7 +271,7 @@ namespace IOComponents.Rhinoceros.Display
                 // DisplayMaterial and never joins the mesh lists.
                 if (render_hash != 0 && !_Materials.TryGetValue(render_hash, out cached_materials))
                 {
-                    cached_materials.Item1 = material.ToRenderMaterial(RhinoDocument);
+                    cached_materials.Item1 = material.ToRenderMaterial();
                     cached_materials.Item2 = new DisplayMaterial(
                         cached_materials.Item1.ToMaterial(Rhino.Render.RenderTexture.TextureGeneration.Allow));
                     _Materials.Add(render_hash, cached_materials);
@@ -481,7 +483,7 @@ namespace IOComponents.Rhinoceros.Display
                 if (doc.PreviewFilter == GH_PreviewFilter.Selected && !Attributes.Selected)
                     return;
 
-                var preview_mode = GH_PreviewMode.Off;
+                var preview_mode = GH_PreviewMode.Disabled;
 
                 if (drawing_wires)
                     preview_mode = GH_PreviewMode.Wireframe;
@@ -490,10 +492,10 @@ namespace IOComponents.Rhinoceros.Display
                 if (drawing_surfaces)
                     preview_mode = GH_PreviewMode.Shaded;
 
-                if (preview_mode == GH_PreviewMode.Off)
+                if (preview_mode == GH_PreviewMode.Disabled)
                     return;
 
-                if (!doc.CanDrawPreview(args, preview_mode))
+                if (doc.PreviewMode < preview_mode)
                     return;
             }
 
@@ -687,7 +689,7 @@ namespace IOComponents.Rhinoceros.Display
             {
                 // Render mesh viewports draw opaque meshes through AppendRenderGeometry, so they
                 // are skipped here to avoid drawing them twice.
-                var is_render_viewport = args.Document.IsRenderMeshPipelineViewport(display);
+                var is_render_viewport = GH_Document.IsRenderMeshPipelineViewport(display);
 
                 if (!is_render_viewport && HasOpaqueMeshes)
                 {
@@ -833,16 +835,16 @@ namespace IOComponents.Rhinoceros.Display
 
         GH_RenderFlags IGH_CustomPreviewObject.GetRenderFlags(GH_RenderContext context)
         {
-            var flags = GH_RenderFlags.NeverSelect;
+            var flags = GH_RenderFlags.None;
 
             if (Locked)
-                flags |= GH_RenderFlags.Locked;
+                flags |= GH_RenderFlags.Hidden;
 
             if (Hidden)
                 flags |= GH_RenderFlags.Hidden;
 
             if (Attributes.Selected)
-                flags |= GH_RenderFlags.ShowLight;
+                flags |= GH_RenderFlags.Selected;
 
             var display = context.DisplayAttributes;
 
@@ -864,6 +866,15 @@ namespace IOComponents.Rhinoceros.Display
         void IGH_CustomPreviewObject.Render(GH_RenderPipeline pipeline)
         {
             AppendRenderGeometry(new GH_RenderArgs(pipeline));
+        }
+
+        void IGH_CustomPreviewObject.AppendCustomGeometry(GH_RenderArgs args)
+        {
+            if (!IncludeInRender && (args.PipelineAttributes == null || args.PipelineAttributes.RealtimeDisplayId != Guid.Empty))
+                return;
+
+            if (GH_Document.IsRenderMeshPipelineViewport(args.PipelineAttributes) && IsVisibleInViewport(args.ViewportName))
+                AppendRenderGeometry(args);
         }
 
         public override void AppendRenderGeometry(GH_RenderArgs args)
@@ -934,9 +945,7 @@ namespace IOComponents.Rhinoceros.Display
                             {
                                 if (ShowsMaterial(doc.Objects.Find(guid)?.ObjectType ?? ObjectType.None))
                                 {
-                                    // This sets meshing on the caller's shared attributes, not on
-                                    // the duplicate applied to the baked object.
-                                    attributes.CustomMeshingParameters = OnPingDocument()?.PreviewCurrentMeshParameters();
+                                    attr.CustomMeshingParameters = OnPingDocument()?.PreviewCurrentMeshParameters;
 
                                     using (var material = new Rhino.DocObjects.Material())
                                     {

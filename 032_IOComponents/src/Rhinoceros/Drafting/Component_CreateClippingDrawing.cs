@@ -2068,7 +2068,7 @@ namespace IOComponents.Rhinoceros.Drafting
             if (!TryGetData(DA, inputs[paramIndex++].Param.Name, out bool? update))
                 return null;   // data missing - output blank
 
-            if (!objIn.CastTo(out GH_ClippingPlane clipPlane))
+            if (objIn.Geometry is not GH_ClippingPlane clipPlane)
             {
                 AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Invalid clipping plane.");
                 return null;

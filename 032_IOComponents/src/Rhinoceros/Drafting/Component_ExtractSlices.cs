@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Threading;
-using Common.RhinoEx;
 using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
 using Grasshopper.Kernel.Types;
@@ -137,7 +136,7 @@ namespace IOComponents.Rhinoceros.Drafting
         {
             // A source that yields no attributes falls back to default attributes, so there is
             // never a null.
-            var attributes = source?.ToAttributes(false, false) as ModelObject.Attributes ?? new ModelObject.Attributes();
+            var attributes = ((Grasshopper.Rhinoceros.ModelContent)source)?.ToAttributes(false, false) as ModelObject.Attributes ?? new ModelObject.Attributes();
             if (parents is null)
                 return attributes;
 

@@ -1,6 +1,8 @@
 using System.Drawing;
 using Grasshopper.Kernel;
 using Grasshopper.Kernel.Data;
+using Grasshopper.Kernel.Parameters;
+using Grasshopper.Kernel.Types;
 using Grasshopper.Rhinoceros.Params;
 using Grasshopper.Rhinoceros;
 
@@ -24,7 +26,7 @@ public class Component_OrderByAttribute : ZuiComponent
             Name = "Key",
             NickName = "K",
             Description = "The key to use as the sorting criteria",
-            BaseProperty = nameof(ModelAttributes.UserText),
+            BaseProperty = nameof(UserText),
         })
     };
     static readonly ParamDefinition[] outputs =

@@ -82,7 +82,7 @@ namespace IOComponents.Rhinoceros.UserText
                     // Duplication goes through the attributes object, so a parameter that has none
                     // gets a temporary NullAttributes for the copy. The finally block below
                     // removes it again.
-                    param.Attributes = new NullAttributes(); //Must be set to NullAttributes!
+                    param.Attributes = new GH_ComponentParamServer.NullParamAttributes(param); //Must be set to NullAttributes!
                 }
                 IGH_Param twin = GH_ComponentParamServer.CreateDuplicate(param);
                 // The duplicate starts with the source's instance id. A new id keeps several twins
@@ -127,8 +127,8 @@ namespace IOComponents.Rhinoceros.UserText
                     new Param_ModelUnitSystem(){ Name = "Units", NickName ="U", Description ="Units", Optional = true }
                 }, (DA, Owner) =>
                 {
-                    GH_ModelObject model = null;
-                    GH_ModelUnitSystem units = null;
+                    ModelObject model = null;
+                    ModelUnitSystem units = null;
 
                     // Units are optional: if the read fails, units stays null and the formula has
                     // no unit argument.
@@ -196,7 +196,7 @@ namespace IOComponents.Rhinoceros.UserText
                     new Param_String(){ Name = "Key", NickName = "K", Description = "User Attribute Key" }
                 }, (DA, Owner) =>
                 {
-                    GH_ModelObject obj = null;
+                    ModelObject obj = null;
                     var key = "";
 
                     if (!DA.GetData(0, ref obj)) return;
@@ -278,8 +278,8 @@ namespace IOComponents.Rhinoceros.UserText
                     new Param_ModelUnitSystem(){ Name = "Units", NickName ="U", Description ="Units", Optional = true }
                 }, (DA, Owner) =>
                 {
-                    GH_ModelObject obj = null;
-                    GH_ModelUnitSystem units = null;
+                    ModelObject obj = null;
+                    ModelUnitSystem units = null;
 
                     if (!DA.GetData(0, ref obj)) return;
                     DA.GetData(1, ref units);
@@ -328,7 +328,7 @@ namespace IOComponents.Rhinoceros.UserText
                     new Param_Culture(){ Name = "Culture", NickName ="C", Description ="Culture", Optional = true }.SetDefaultValue(CultureInfo.InvariantCulture)
                 }, (DA, Owner) =>
                 {
-                    GH_DateTimeFormat dt = null;
+                    AnnotationDateTimeFormat dt = null;
                     GH_Culture cult = null;
 
                     if (!DA.GetData(0, ref dt)) return;
@@ -353,7 +353,7 @@ namespace IOComponents.Rhinoceros.UserText
                     new Param_Culture(){ Name = "Culture", NickName ="C", Description ="Culture", Optional = true }.SetDefaultValue(CultureInfo.InvariantCulture)
                 }, (DA, Owner) =>
                 {
-                    GH_DateTimeFormat dt = null;
+                    AnnotationDateTimeFormat dt = null;
                     GH_Culture cult = null;
 
                     if (!DA.GetData(0, ref dt)) return;
@@ -449,7 +449,7 @@ namespace IOComponents.Rhinoceros.UserText
                     new Param_ModelObject(){ Name = "Object", NickName = "O", Description = "Object" }
                 }, (DA, Owner) =>
                 {
-                    GH_ModelObject obj = null;
+                    ModelObject obj = null;
 
                     if (!DA.GetData(0, ref obj)) return;
 
@@ -466,7 +466,7 @@ namespace IOComponents.Rhinoceros.UserText
                     new Param_ModelObject(){ Name = "Object", NickName = "O", Description = "Object" }
                 }, (DA, Owner) =>
                 {
-                    GH_ModelObject obj = null;
+                    ModelObject obj = null;
 
                     if (!DA.GetData(0, ref obj)) return;
 
@@ -580,8 +580,8 @@ namespace IOComponents.Rhinoceros.UserText
                     new Param_Boolean(){ Name = "Open", NickName = "O", Description = "Allow Open Objects" }.SetDefaultValue(false)
                 }, (DA, Owner) =>
                 {
-                    GH_ModelObject obj = null;
-                    GH_ModelUnitSystem units = null;
+                    ModelObject obj = null;
+                    ModelUnitSystem units = null;
                     var open = false;
 
                     if (!DA.GetData(0, ref obj)) return;

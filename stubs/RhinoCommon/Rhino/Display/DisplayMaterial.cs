@@ -43,6 +43,13 @@ namespace Rhino.Display
     DocObjects.Texture Get(DocObjects.TextureType t) { m_textures.TryGetValue(t, out var x); return x; }
     public DocObjects.Texture GetBitmapTexture(bool front) { return Get(DocObjects.TextureType.Bitmap); }
     public bool SetBitmapTexture(DocObjects.Texture texture, bool front) { m_textures[DocObjects.TextureType.Bitmap] = texture; return texture != null; }
+    /// <summary>Draws with the bitmap kept in the texture cache under the name (the bitmap is put there when the name is not yet kept).</summary>
+    public bool SetBitmapTexture(string textureCacheName, Bitmap bitmap, bool front)
+    {
+      if (string.IsNullOrEmpty(textureCacheName)) return false;
+      if (!TextureCache.Contains(textureCacheName) && !TextureCache.Set(textureCacheName, bitmap)) return false;
+      return SetBitmapTexture(new DocObjects.Texture { FileName = textureCacheName }, front);
+    }
     public DocObjects.Texture GetBumpTexture(bool front) { return Get(DocObjects.TextureType.Bump); }
     public bool SetBumpTexture(DocObjects.Texture texture, bool front) { m_textures[DocObjects.TextureType.Bump] = texture; return texture != null; }
     public DocObjects.Texture GetEnvironmentTexture(bool front) { return Get(DocObjects.TextureType.Emap); }

@@ -33,7 +33,7 @@ namespace Rhino.Display
     public void SetTaper(float startThickness, float endThickness, Geometry.Point2f taperPoint) { SetTaper(startThickness, new Geometry.Point2d(taperPoint.X, taperPoint.Y), endThickness); }
     public Geometry.Point2d[] TaperPoints => m_taper == null ? new Geometry.Point2d[0] : (Geometry.Point2d[])m_taper.Clone();
     public DocObjects.CoordinateSystem PatternLengthSpace { get; set; } = DocObjects.CoordinateSystem.Screen;
-    public float[] PatternAsArray => (float[])m_pattern.Clone();
+    public float[] PatternAsArray() { return (float[])m_pattern.Clone(); }
     public void SetPattern(IEnumerable<float> dashesAndGaps) { m_pattern = dashesAndGaps?.ToArray() ?? new float[0]; }
     public void SetPattern(IEnumerable<double> dashesAndGaps) { m_pattern = dashesAndGaps?.Select(d => (float)d).ToArray() ?? new float[0]; }
 

@@ -87,6 +87,15 @@ namespace Rhino.Display
     public void DrawDraftAnglePreview(params object[] args) { }
     public void DrawCurvaturePreview(params object[] args) { }
     public void DrawConstructionPlane(params object[] args) { }
+    public void DrawPath(params object[] args) { }
+    public void ClearFrameBuffer(System.Drawing.Color color) { }
+    /// <summary>An Eto graphics over the pipeline: here over a picture of the viewport's size that nothing shows.</summary>
+    public Eto.Drawing.Graphics CreateEtoGraphics()
+    {
+      UI.EtoDisplayPipelineProfiler.Record(nameof(CreateEtoGraphics));
+      var size = Viewport.Size;
+      return new Eto.Drawing.Graphics(new Eto.Drawing.Bitmap(System.Math.Max(1, size.Width), System.Math.Max(1, size.Height), Eto.Drawing.PixelFormat.Format32bppRgba));
+    }
 
     readonly System.Collections.Generic.Stack<Transform> m_model_transforms = new System.Collections.Generic.Stack<Transform>();
     /// <summary>The transform applied to drawn geometry: the last pushed one, else identity.</summary>
@@ -130,6 +139,12 @@ namespace Rhino.Display
     public static event System.EventHandler<DrawEventArgs> PreDrawTransparentObjects;
     public static event System.EventHandler<DrawEventArgs> DrawForeground;
     public static event System.EventHandler<DrawEventArgs> DrawOverlay;
+    /// <summary>Raised before each object is drawn; the stand-in draws no objects, so nothing raises it.</summary>
+    public static event System.EventHandler<DrawObjectEventArgs> PreDrawObject;
+    /// <summary>Whether the pass being drawn draws wires, surfaces, and the object being drawn.</summary>
+    public bool DrawingWires { get; internal set; }
+    public bool DrawingSurfaces { get; internal set; }
+    public DocObjects.RhinoObject ActiveTopLevelObject { get; internal set; }
     public void PushDepthWriting(bool enable) { }
     public void PopDepthWriting() { }
     public void PushDepthTesting(bool enable) { }

@@ -21,6 +21,10 @@ namespace Rhino.Display
       public bool DrawGridAxes { get; set; } = true;
       public bool DrawZAxis { get; set; }
       public bool DrawWorldAxes { get; set; } = true;
+      /// <summary>How much the view is stretched across (1 for none).</summary>
+      public double HorizontalViewportScale { get; set; } = 1;
+      /// <summary>How much the view is stretched up and down (1 for none).</summary>
+      public double VerticalViewportScale { get; set; } = 1;
     }
     public ViewDisplayAttributes ViewSpecificAttributes { get; } = new ViewDisplayAttributes();
     public System.Guid RealtimeDisplayId { get; set; }

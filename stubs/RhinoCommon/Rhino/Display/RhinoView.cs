@@ -26,6 +26,17 @@ namespace Rhino.Display
     public RhinoViewport MainViewport { get; }
     public RhinoViewport ActiveViewport => MainViewport;
     public DisplayPipeline DisplayPipeline { get; } = new DisplayPipeline();
+    Render.RealtimeDisplayMode m_realtime;
+    /// <summary>The view's realtime renderer while its display mode is the realtime one (Raytraced), else null; it keeps its state while the mode stays.</summary>
+    public Render.RealtimeDisplayMode RealtimeDisplayMode
+    {
+      get
+      {
+        if (ActiveViewport.DisplayMode?.Id != DisplayModeDescription.RaytracedId) m_realtime = null;
+        else if (m_realtime == null) m_realtime = new Render.RealtimeDisplayMode();
+        return m_realtime;
+      }
+    }
     public Guid ActiveViewportID => MainViewport.Id;
     public bool Maximized { get; set; }
     public bool Floating { get; set; }

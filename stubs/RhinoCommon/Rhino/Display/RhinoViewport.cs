@@ -203,6 +203,17 @@ namespace Rhino.Display
       return true;
     }
     public uint ChangeCounter { get; private set; }
+    /// <summary>How the viewport shows clipping planes.</summary>
+    public DocObjects.ViewSectionBehavior SectionBehavior { get; set; }
+    /// <summary>Sets the viewport to the view: its projection and its section behaviour.</summary>
+    public bool PushViewInfo(DocObjects.ViewInfo viewinfo, bool includeTraceImage)
+    {
+      if (viewinfo == null) return false;
+      SetViewProjection(viewinfo.Viewport, false);
+      SectionBehavior = viewinfo.SectionBehavior;
+      ChangeCounter++;
+      return true;
+    }
     public bool LockedProjection { get; set; }
     public DisplayModeDescription DisplayMode { get; set; } = DisplayModeDescription.GetDisplayMode(DisplayModeDescription.WireframeId);
     public Vector3d CameraX => Snapshot().CameraX;

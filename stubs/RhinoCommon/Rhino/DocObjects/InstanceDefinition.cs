@@ -15,12 +15,7 @@ namespace Rhino.DocObjects
     public string Description { get; internal set; }
     public string Url { get; internal set; }
     public string UrlDescription { get; internal set; }
-    public string SourceArchive { get; internal set; }
-    public InstanceDefinitionUpdateType UpdateType { get; internal set; } = InstanceDefinitionUpdateType.Static;
-    public bool IsLinkedType => UpdateType == InstanceDefinitionUpdateType.Linked || UpdateType == InstanceDefinitionUpdateType.LinkedAndEmbedded;
     public bool IsTenuous => false;
-    public bool SkipNestedLinkedDefinitions { get; set; }
-    public UnitSystem UnitSystem { get; set; } = UnitSystem.None;
     public DateTime ModifyTime { get; internal set; } = DateTime.Now;
 
     public InstanceDefinitionArchiveFileStatus ArchiveFileStatus
@@ -40,6 +35,11 @@ namespace Rhino.DocObjects
     public System.Drawing.Bitmap CreatePreviewBitmap(Display.DefinedViewportProjection definedViewportProjection, Display.DisplayMode displayMode, System.Drawing.Size bitmapSize)
     {
       return new System.Drawing.Bitmap(System.Math.Max(1, bitmapSize.Width), System.Math.Max(1, bitmapSize.Height));
+    }
+    /// <summary>A preview image of the block (blank, as above); the size is scaled by the display's DPI scale (1 here) when asked.</summary>
+    public System.Drawing.Bitmap CreatePreviewBitmap(Display.DefinedViewportProjection definedViewportProjection, System.Drawing.Size bitmapSize, bool applyDpiScaling)
+    {
+      return CreatePreviewBitmap(definedViewportProjection, default(Display.DisplayMode), bitmapSize);
     }
     public int[] GetObjectIds() { return null; }
 

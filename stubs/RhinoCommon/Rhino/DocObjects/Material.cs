@@ -78,8 +78,25 @@ namespace Rhino.DocObjects
       Name = other.Name;
       m_textures.Clear();
       foreach (var kv in other.m_textures) m_textures[kv.Key] = kv.Value.Duplicate();
+      m_material_channels.Clear();
+      m_material_channels.AddRange(other.m_material_channels);
     }
     public Material Duplicate() { var m = new Material(); m.CopyFrom(this); m.CopyUserStringsFrom(this); return m; }
+
+    readonly System.Collections.Generic.List<Guid> m_material_channels = new System.Collections.Generic.List<Guid>();
+    /// <summary>The channel (from 1) that holds the material id; a new channel when the id has none and adding is
+    /// asked for, else 0.</summary>
+    public int MaterialChannelIndexFromId(Guid materialId, bool addIdIfNotPresent)
+    {
+      int i = m_material_channels.IndexOf(materialId);
+      if (i < 0 && addIdIfNotPresent && materialId != Guid.Empty) { m_material_channels.Add(materialId); i = m_material_channels.Count - 1; }
+      return i + 1;
+    }
+    /// <summary>The material id of the channel (from 1); empty for a channel not set.</summary>
+    public Guid MaterialChannelIdFromIndex(int materialChannelIndex)
+    {
+      return materialChannelIndex >= 1 && materialChannelIndex <= m_material_channels.Count ? m_material_channels[materialChannelIndex - 1] : Guid.Empty;
+    }
     internal override string CrcContent()
     {
       return string.Join("|", Name, DiffuseColor.ToArgb(), AmbientColor.ToArgb(), EmissionColor.ToArgb(), SpecularColor.ToArgb(), ReflectionColor.ToArgb(),

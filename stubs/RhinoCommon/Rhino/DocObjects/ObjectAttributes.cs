@@ -59,6 +59,30 @@ namespace Rhino.DocObjects
     public ObjectPlotColorSource PlotColorSource { get; set; }
     public Color PlotColor { get; set; } = Color.Black;
     public ObjectMaterialSource MaterialSource { get; set; }
+    Render.RenderMaterial m_render_material;
+    /// <summary>The render material of the object: setting one of a document gives the object, as its own material, the
+    /// document material that shows it (added when the document has none); null puts the object back on its layer's
+    /// material.</summary>
+    public Render.RenderMaterial RenderMaterial
+    {
+      get
+      {
+        var doc = m_render_material?.Document;
+        return doc != null && MaterialSource == ObjectMaterialSource.MaterialFromObject && MaterialIndex >= 0 && MaterialIndex < doc.Materials.Count
+          && doc.Materials[MaterialIndex].RenderMaterialInstanceId == m_render_material.Id ? m_render_material : null;
+      }
+      set
+      {
+        m_render_material = value;
+        var doc = value?.Document;
+        if (doc == null) { MaterialIndex = -1; MaterialSource = ObjectMaterialSource.MaterialFromLayer; return; }
+        int index = -1;
+        for (int i = 0; i < doc.Materials.Count && index < 0; i++)
+          if (!doc.Materials[i].IsDeleted && doc.Materials[i].RenderMaterialInstanceId == value.Id) index = i;
+        MaterialIndex = index >= 0 ? index : doc.Materials.Add(value.ToMaterial(Render.RenderTexture.TextureGeneration.Disallow));
+        MaterialSource = ObjectMaterialSource.MaterialFromObject;
+      }
+    }
     public bool CastsShadows { get; set; } = true;
     public bool ReceivesShadows { get; set; } = true;
     public ObjectDecoration ObjectDecoration { get; set; }

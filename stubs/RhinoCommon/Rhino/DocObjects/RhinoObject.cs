@@ -104,6 +104,8 @@ namespace Rhino.DocObjects
     }
     public bool IsInstanceDefinitionGeometry => m_attributes != null && m_attributes.Mode == ObjectMode.InstanceDefinitionObject;
     public bool IsSolid => (m_geometry as Brep)?.IsSolid ?? false;
+    /// <summary>The stand-in host adds no picture frames.</summary>
+    public bool IsPictureFrame => false;
     public virtual string ShortDescription(bool plural) { return plural ? ObjectType + " objects" : ObjectType + " object"; }
 
     /// <summary>0 = not selected, 1 = selected, 2 = selected persistently.</summary>

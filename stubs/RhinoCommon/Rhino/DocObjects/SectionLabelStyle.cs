@@ -11,6 +11,8 @@ namespace Rhino.DocObjects
     Dot = TextDotFromName,
     Text = TextFromName,
     TextIsAlsoAdded = TextDotFromName,
-    TextIsNotAdded = TextFromName
+    TextIsNotAdded = TextFromName,
+    TextDot = TextDotFromName,
+    TextBlock = TextFromName
   }
 }

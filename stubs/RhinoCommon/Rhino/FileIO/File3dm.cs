@@ -8,10 +8,12 @@ namespace Rhino.FileIO
     public File3dmLayerTable AllLayers { get; } = new File3dmLayerTable();
     public File3dmObjectTable Objects { get; } = new File3dmObjectTable();
     public File3dmStringTable Strings { get; } = new File3dmStringTable();
+    /// <summary>Writes the model as the file version (the stand-in has one format for all versions).</summary>
+    public bool Write(string path, int version) { return Write(path, new File3dmWriteOptions { Version = version }); }
     /// <summary>Writes the model to the path in the stand-in's model-file format (see File3dmChunks); false when the file cannot be written.</summary>
     public bool Write(string path, File3dmWriteOptions options)
     {
-      try { using (var stream = System.IO.File.Create(path)) WriteTo(stream); return true; }
+      try { m_folder = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(path)); using (var stream = System.IO.File.Create(path)) WriteTo(stream); return true; }
       catch (System.Exception e) when (e is System.IO.IOException || e is System.UnauthorizedAccessException || e is System.ArgumentException || e is System.NotSupportedException) { return false; }
     }
 
@@ -44,6 +46,8 @@ namespace Rhino.FileIO
     public System.DateTime Created { get; set; } = System.DateTime.Now;
     public System.DateTime LastEdited { get; set; } = System.DateTime.Now;
     public string NotesText { get; set; } = string.Empty;
+    /// <summary>The model's earth anchor; null for a file that keeps none.</summary>
+    public DocObjects.EarthAnchorPoint EarthAnchorPoint { get; set; }
     public int ArchiveVersion { get; private set; } = File3dmChunks.Version;
 
     [System.Flags]
@@ -85,6 +89,8 @@ namespace Rhino.FileIO
       createdOn = f?.Created ?? System.DateTime.MinValue; lastEditedOn = f?.LastEdited ?? System.DateTime.MinValue;
       return f != null;
     }
+    /// <summary>The earth anchor of a model file; null when it is no model file or keeps none.</summary>
+    public static DocObjects.EarthAnchorPoint ReadEarthAnchorPoint(string path) { return Read(path, TableTypeFilter.Settings, ObjectTypeFilter.None)?.EarthAnchorPoint; }
     /// <summary>The layouts (page views) of a model file; null when it is no model file.</summary>
     public static DocObjects.ViewInfo[] ReadPageViews(string path) { return Read(path, TableTypeFilter.Settings, ObjectTypeFilter.None)?.AllPageViews.ToArray(); }
 
@@ -95,15 +101,33 @@ namespace Rhino.FileIO
       file.Settings.ModelUnitSystem = doc.ModelUnitSystem;
       file.Settings.ModelAbsoluteTolerance = doc.ModelAbsoluteTolerance;
       file.Settings.ModelAngleToleranceRadians = doc.ModelAngleToleranceRadians;
+      file.EarthAnchorPoint = doc.EarthAnchorPoint;
       foreach (var plugin in PlugIns.PlugIn.Loaded) file.Settings.m_plugins.Add(new File3dmPlugInDetails(plugin.Id, plugin.Name));
       foreach (var layer in doc.Layers)
         if (!layer.IsDeleted) file.AllLayers.Add(new DocObjects.Layer { Id = layer.Id, Name = layer.Name, ParentLayerId = layer.ParentLayerId, Color = layer.Color, IsVisible = layer.IsVisible, IsLocked = layer.IsLocked });
+      foreach (var idef in doc.InstanceDefinitions)
+        if (idef != null && !idef.IsDeleted)
+          file.AllInstanceDefinitions.Add(new Geometry.InstanceDefinitionGeometry
+          {
+            Index = idef.Index, Id = idef.Id, Name = idef.Name, SourceArchive = idef.SourceArchive, UpdateType = idef.UpdateType,
+            LayerStyle = idef.LayerStyle, SkipNestedLinkedDefinitions = idef.SkipNestedLinkedDefinitions, UnitSystem = idef.UnitSystem
+          });
       foreach (var obj in doc.Objects)
         if (obj.Geometry != null && !obj.IsDeleted) file.Objects.Add(obj.Id, obj.Geometry, obj.Attributes);
       foreach (var page in doc.Views.GetPageViews())
         file.AddPageView(new DocObjects.ViewInfo(page.MainViewport) { Name = page.PageName }, page.PageWidth, page.PageHeight);
       foreach (var layout in doc.HeadlessLayouts) file.AddPageView(layout.Item1, layout.Item2, layout.Item3);
       return file;
+    }
+
+    string m_folder; // the folder of the file being written, for the relative paths of linked sources
+
+    /// <summary>The path of the file relative to the folder of the model file being written (the full path when there is none).</summary>
+    string RelativeToFile(string path)
+    {
+      if (string.IsNullOrEmpty(path) || string.IsNullOrEmpty(m_folder)) return path ?? "";
+      var from = new System.Uri(m_folder.TrimEnd(System.IO.Path.DirectorySeparatorChar) + System.IO.Path.DirectorySeparatorChar);
+      return System.Uri.UnescapeDataString(from.MakeRelativeUri(new System.Uri(System.IO.Path.GetFullPath(path))).ToString()).Replace('/', System.IO.Path.DirectorySeparatorChar);
     }
 
     void WriteTo(System.IO.Stream stream)
@@ -125,6 +149,14 @@ namespace Rhino.FileIO
             foreach (var p in Settings.m_plugins) { c.Write(p.Id.ToByteArray()); c.Write(p.Name ?? ""); }
           });
           File3dmChunks.WriteChunk(t, File3dmTypeCodes.TCODE_SETTINGS_UNITSANDTOLS, c => { c.Write((int)Settings.ModelUnitSystem); c.Write(Settings.ModelAbsoluteTolerance); c.Write(Settings.ModelAngleToleranceRadians); });
+          var ea = EarthAnchorPoint;
+          if (ea != null)
+            File3dmChunks.WriteChunk(t, File3dmTypeCodes.TCODE_SETTINGS_EARTHANCHORPOINT, c =>
+            {
+              c.Write(ea.EarthBasepointLatitude); c.Write(ea.EarthBasepointLongitude); c.Write(ea.EarthBasepointElevation); c.Write((int)ea.EarthBasepointElevationZero);
+              foreach (var v in new[] { new Geometry.Vector3d(ea.ModelBasePoint), ea.ModelNorth, ea.ModelEast }) { c.Write(v.X); c.Write(v.Y); c.Write(v.Z); }
+              c.Write(ea.Name ?? ""); c.Write(ea.Description ?? "");
+            });
           File3dmChunks.WriteChunk(t, File3dmTypeCodes.TCODE_SETTINGS_VIEW_LIST, c =>
           {
             foreach (var view in AllPageViews)
@@ -144,6 +176,18 @@ namespace Rhino.FileIO
               c.Write(layer.Color.ToArgb()); c.Write(layer.IsVisible); c.Write(layer.IsLocked);
             });
         });
+        // The block definition table is written only when the model has definitions.
+        if (AllInstanceDefinitions.Count > 0)
+          File3dmChunks.WriteTable(w, File3dmTypeCodes.TCODE_INSTANCE_DEFINITION_TABLE, t =>
+          {
+            foreach (var idef in AllInstanceDefinitions)
+              File3dmChunks.WriteChunk(t, File3dmTypeCodes.TCODE_INSTANCE_DEFINITION_RECORD, c =>
+              {
+                c.Write(idef.Index); c.Write(idef.Id.ToByteArray()); c.Write(idef.Name ?? ""); c.Write((int)idef.UpdateType);
+                c.Write(idef.SourceArchive ?? ""); c.Write(RelativeToFile(idef.SourceArchive)); c.Write((int)idef.LayerStyle);
+                c.Write(idef.SkipNestedLinkedDefinitions); c.Write((int)idef.UnitSystem);
+              });
+          });
         var formatter = new System.Runtime.Serialization.Formatters.Binary.BinaryFormatter();
         File3dmChunks.WriteTable(w, File3dmTypeCodes.TCODE_OBJECT_TABLE, t =>
         {
@@ -202,6 +246,14 @@ namespace Rhino.FileIO
               case File3dmTypeCodes.TCODE_SETTINGS_UNITSANDTOLS:
                 Settings.ModelUnitSystem = (UnitSystem)r.ReadInt32(); Settings.ModelAbsoluteTolerance = r.ReadDouble(); Settings.ModelAngleToleranceRadians = r.ReadDouble();
                 break;
+              case File3dmTypeCodes.TCODE_SETTINGS_EARTHANCHORPOINT:
+                EarthAnchorPoint = new DocObjects.EarthAnchorPoint
+                {
+                  EarthBasepointLatitude = r.ReadDouble(), EarthBasepointLongitude = r.ReadDouble(), EarthBasepointElevation = r.ReadDouble(), EarthBasepointElevationZero = (DocObjects.BasepointZero)r.ReadInt32(),
+                  ModelBasePoint = new Geometry.Point3d(r.ReadDouble(), r.ReadDouble(), r.ReadDouble()), ModelNorth = new Geometry.Vector3d(r.ReadDouble(), r.ReadDouble(), r.ReadDouble()),
+                  ModelEast = new Geometry.Vector3d(r.ReadDouble(), r.ReadDouble(), r.ReadDouble()), Name = r.ReadString(), Description = r.ReadString()
+                };
+                break;
               case File3dmTypeCodes.TCODE_SETTINGS_VIEW_LIST:
                 while (stream.Position < rend && File3dmChunks.ReadHeader(r, out uint vcode, out long vlength))
                 {
@@ -223,6 +275,14 @@ namespace Rhino.FileIO
                   layer.Color = System.Drawing.Color.FromArgb(r.ReadInt32()); layer.IsVisible = r.ReadBoolean(); layer.IsLocked = r.ReadBoolean();
                   AllLayers.Add(layer);
                 }
+                break;
+              case File3dmTypeCodes.TCODE_INSTANCE_DEFINITION_RECORD:
+                AllInstanceDefinitions.Add(new Geometry.InstanceDefinitionGeometry
+                {
+                  Index = r.ReadInt32(), Id = new System.Guid(r.ReadBytes(16)), Name = r.ReadString(), UpdateType = (DocObjects.InstanceDefinitionUpdateType)r.ReadInt32(),
+                  SourceArchive = r.ReadString(), SourceArchiveRelativePath = r.ReadString(), LayerStyle = (DocObjects.InstanceDefinitionLayerStyle)r.ReadInt32(),
+                  SkipNestedLinkedDefinitions = r.ReadBoolean(), UnitSystem = (UnitSystem)r.ReadInt32()
+                });
                 break;
               case File3dmTypeCodes.TCODE_OBJECT_RECORD:
                 {

@@ -33,5 +33,9 @@ namespace Rhino.FileIO
     System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() { return GetEnumerator(); }
     public Guid AddBrep(Geometry.Brep brep, DocObjects.ObjectAttributes attributes) { return Add(brep, attributes); }
     public Guid AddCurve(Geometry.Curve curve, DocObjects.ObjectAttributes attributes) { return Add(curve, attributes); }
+    public Guid AddBrep(Geometry.Brep brep) { return Add(brep, null); }
+    public Guid AddCurve(Geometry.Curve curve) { return Add(curve, null); }
+    public Guid AddMesh(Geometry.Mesh mesh) { return Add(mesh, null); }
+    public Guid AddPoint(Geometry.Point3d point) { return point.IsValid ? Add(new Geometry.Point(point), null) : Guid.Empty; }
   }
 }

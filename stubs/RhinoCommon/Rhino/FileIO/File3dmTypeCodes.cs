@@ -130,6 +130,7 @@ namespace Rhino.FileIO
     public const uint TCODE_VIEWPORT_TRACEINFO = 0x0001008Au;
     public const uint TCODE_VIEWPORT_WALLPAPER = 0x0001008Bu;
     public const uint TCODE_XDATA = 0x0001008Cu;
+    public const uint TCODE_SETTINGS_EARTHANCHORPOINT = 0x0001008Du;
     public const uint TCODE_BITMAP_TABLE = 0x10000010u;
     public const uint TCODE_DIMSTYLE_TABLE = 0x10000011u;
     public const uint TCODE_FONT_TABLE = 0x10000012u;

@@ -133,7 +133,86 @@ namespace Rhino.Geometry
     /// <summary>The font of the first character: the annotation's font, as the text has one run.</summary>
     public Font FirstCharFont => Font;
     public string TextFormula { get; set; }
-    public string RichText { get { return PlainTextToRtf(m_text); } set { m_text = RtfToPlainText(value); } }
+    /// <summary>The text as rich text. The stand-in keeps the text in one run in the annotation's font, so bold, italic
+    /// and underline set or cleared for the whole text (before its first character) go to the font; a face name in
+    /// the rich text is not taken up.</summary>
+    public string RichText
+    {
+      get { return PlainTextToRtf(m_text); }
+      set
+      {
+        m_text = RtfToPlainText(value);
+        LeadingRtfFormat(value, out bool? bold, out bool? italic, out bool? underline, out _);
+        SetFontFormat(bold, italic, underline);
+      }
+    }
+    /// <summary>Makes the whole text bold, or not bold.</summary>
+    public bool SetBold(bool set_on) { return SetFontFormat(set_on, null, null); }
+    /// <summary>Gives the whole text the face, or (set_on false) the face of its dimension style.</summary>
+    public bool SetFacename(bool set_on, string facename)
+    {
+      var family = set_on ? facename : ParentDimensionStyle?.Font?.FamilyName;
+      if (string.IsNullOrEmpty(family)) return false;
+      var f = Font;
+      if (f.FamilyName != family) Font = new Font(family, f.Weight, f.Style, f.Underlined, f.Strikeout);
+      return true;
+    }
+    bool SetFontFormat(bool? bold, bool? italic, bool? underline)
+    {
+      var f = Font;
+      if (f == null) return false;
+      bool b = bold ?? f.Bold, i = italic ?? f.Italic, u = underline ?? f.Underlined;
+      if (b != f.Bold || i != f.Italic || u != f.Underlined)
+        Font = new Font(f.FamilyName, b ? Font.FontWeight.Bold : Font.FontWeight.Normal, i ? Font.FontStyle.Italic : Font.FontStyle.Upright, u, f.Strikeout);
+      return true;
+    }
+    /// <summary>The rich text with bold, italic, underline and the face set or cleared for the whole text (a cleared
+    /// face is the default face).</summary>
+    public static string FormatRtfString(string rtf_in, bool clear_bold, bool set_bold, bool clear_italic, bool set_italic, bool clear_underline, bool set_underline, bool clear_facename, bool set_facename, string facename)
+    {
+      LeadingRtfFormat(rtf_in, out bool? bold, out bool? italic, out bool? underline, out string face);
+      if (clear_bold) bold = false; if (set_bold) bold = true;
+      if (clear_italic) italic = false; if (set_italic) italic = true;
+      if (clear_underline) underline = false; if (set_underline) underline = true;
+      if (clear_facename) face = null; if (set_facename && !string.IsNullOrEmpty(facename)) face = facename;
+      var rtf = PlainTextToRtf(RtfToPlainText(rtf_in));
+      const string table = "{\\fonttbl{\\f0 Arial;}}\\f0 ";
+      var flags = (bold == null ? "" : bold.Value ? "\\b " : "\\b0 ") + (italic == null ? "" : italic.Value ? "\\i " : "\\i0 ") + (underline == null ? "" : underline.Value ? "\\ul " : "\\ulnone ");
+      return rtf.Replace(table, "{\\fonttbl{\\f0 " + (face ?? "Arial") + ";}}\\f0 " + flags);
+    }
+    /// <summary>The bold, italic and underline switches and the first font's face of rich text, as set before its first
+    /// character (null where not set).</summary>
+    static void LeadingRtfFormat(string rtf, out bool? bold, out bool? italic, out bool? underline, out string face)
+    {
+      bold = italic = underline = null; face = null;
+      if (string.IsNullOrEmpty(rtf) || !rtf.StartsWith("{\\rtf", StringComparison.Ordinal)) return;
+      int table = rtf.IndexOf("{\\f0 ", StringComparison.Ordinal);
+      if (table >= 0) { int end = rtf.IndexOf(';', table); if (end > table) face = rtf.Substring(table + 5, end - table - 5); }
+      int depth = 0;
+      for (int i = 0; i < rtf.Length; i++)
+      {
+        char c = rtf[i];
+        if (c == '{') { depth++; continue; }
+        if (c == '}') { depth--; continue; }
+        if (c != '\\') { if (depth == 1 && c != ' ' && c != '\r' && c != '\n') return; continue; }
+        int j = i + 1;
+        while (j < rtf.Length && char.IsLetter(rtf[j])) j++;
+        if (j == i + 1) return;
+        var word = rtf.Substring(i + 1, j - i - 1);
+        int k = j;
+        while (k < rtf.Length && (char.IsDigit(rtf[k]) || rtf[k] == '-')) k++;
+        bool on = rtf.Substring(j, k - j) != "0";
+        if (depth == 1)
+        {
+          if (word == "b") bold = on;
+          else if (word == "i") italic = on;
+          else if (word == "ul") underline = on;
+          else if (word == "ulnone") underline = false;
+          else if (word == "par" || word == "u") return;
+        }
+        i = k - 1;
+      }
+    }
     public bool TextIsWrapped { get; set; }
     public void SetRichText(string rtfText, DimensionStyle dimstyle) { RichText = rtfText; if (dimstyle != null && DimensionStyleId == Guid.Empty) DimensionStyleId = dimstyle.Id; }
     public double FormatWidth { get; set; }

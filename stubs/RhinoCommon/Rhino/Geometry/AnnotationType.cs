@@ -4,6 +4,8 @@ namespace Rhino.Geometry
   public enum AnnotationType
   {
     Unset = 0,
+    /// <summary>An annotation of no known kind.</summary>
+    Unknown = Unset,
     Aligned = 1,
     Angular = 2,
     Diameter = 3,

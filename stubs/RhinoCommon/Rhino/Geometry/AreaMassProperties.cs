@@ -120,6 +120,8 @@ namespace Rhino.Geometry
       foreach (var m in parts) second += m.m_originSecond;
       return new AreaMassProperties(area, centroid) { m_originSecond = second };
     }
+    /// <summary>As Compute(mesh): the stand-in works out all the quantities together.</summary>
+    public static AreaMassProperties Compute(Mesh mesh, bool area, bool firstMoments, bool secondMoments, bool productMoments) { return Compute(mesh); }
     public static AreaMassProperties Compute(Mesh mesh)
     {
       if (mesh == null) return null;

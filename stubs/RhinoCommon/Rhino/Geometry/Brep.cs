@@ -53,9 +53,7 @@ namespace Rhino.Geometry
       if (t.Any(x => ray.PointAt(x).DistanceTo(point) <= tolerance)) return !strictlyIn;
       return t.Length % 2 == 1;
     }
-    /// <summary>Filleting brep edges is not modelled: null.</summary>
-    public static Brep[] CreateFilletEdges(Brep brep, IEnumerable<int> edgeIndices, IEnumerable<double> startRadii, IEnumerable<double> endRadii, BlendType blendType, RailType railType, bool setbackFillets, double tolerance, double angleTolerance) { return null; }
-    /// <summary>Variable-radius edge fillets are not modelled either: null.</summary>
+    /// <summary>Variable-radius edge fillets are not modelled: null (constant-radius ones: Brep.FilletEdges.cs).</summary>
     public static Brep[] CreateFilletEdgesVariableRadius(Brep brep, IEnumerable<int> edgeIndices, IDictionary<int, IList<BrepEdgeFilletDistance>> edgeDistances, BlendType blendType, RailType railType, bool setbackFillets, double tolerance, double angleTolerance) { return null; }
     public bool IsSolid => m_faces.Count > 0 && EdgeLines().All(e => EdgeUseCount(e) == 2);
     public bool IsManifold => EdgeLines().All(e => EdgeUseCount(e) <= 2);
@@ -138,6 +136,8 @@ namespace Rhino.Geometry
       return EdgeLines().Count(e => EdgeUseCount(e) == 2) - before;
     }
     internal Dictionary<int, System.Drawing.Color> m_face_colors = new Dictionary<int, System.Drawing.Color>();
+    /// <summary>The material channel of each face that has one.</summary>
+    internal Dictionary<int, int> m_face_material_channels = new Dictionary<int, int>();
     /// <summary>Outward when the divergence volume is positive, inward when negative, none for open breps.</summary>
     public BrepSolidOrientation SolidOrientation
     {
@@ -268,7 +268,7 @@ namespace Rhino.Geometry
     {
       foreach (var f in m_faces) for (int i = 0; i < f.Count; i++) f[i] = xform * f[i];
     }
-    internal override GeometryBase DuplicateShallowCopy() { return new Brep(m_faces); }
+    internal override GeometryBase DuplicateShallowCopy() { return new Brep(m_faces) { m_face_material_channels = new Dictionary<int, int>(m_face_material_channels) }; }
     public Brep DuplicateBrep() { return (Brep)Duplicate(); }
     public void Flip() { foreach (var f in m_faces) f.Reverse(); }
     public void Append(Brep other) { if (other != null) foreach (var f in other.m_faces) m_faces.Add(f.ToList()); }

@@ -11,6 +11,7 @@ namespace Rhino.Geometry
     internal BrepEdge(Brep brep, int index, Line line) { Brep = brep; EdgeIndex = index; m_line = line; Domain = new Interval(0, line.Length); }
     public Brep Brep { get; }
     public int EdgeIndex { get; }
+    public ComponentIndex ComponentIndex() { return new ComponentIndex(ComponentIndexType.BrepEdge, EdgeIndex); }
     internal override Point3d Evaluate(double t) { var d = Domain; return m_line.PointAt(d.Length == 0 ? 0 : (t - d.T0) / d.Length); }
     public override double GetLength() { return m_line.Length; }
     public override bool IsPolyline() { return true; }

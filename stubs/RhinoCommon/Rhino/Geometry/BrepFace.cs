@@ -225,6 +225,14 @@ namespace Rhino.Geometry
       get { return m_brep.m_face_colors.TryGetValue(m_index, out var c) ? c : System.Drawing.Color.Empty; }
       set { if (value.IsEmpty) m_brep.m_face_colors.Remove(m_index); else m_brep.m_face_colors[m_index] = value; }
     }
+    /// <summary>The material channel the face renders with: an index of the object material's channels, 0 for the
+    /// object's own material.</summary>
+    public int MaterialChannelIndex
+    {
+      get { return m_brep.m_face_material_channels.TryGetValue(m_index, out var c) ? c : 0; }
+      set { if (value == 0) m_brep.m_face_material_channels.Remove(m_index); else m_brep.m_face_material_channels[m_index] = value; }
+    }
+    public void ClearMaterialChannelIndex() { MaterialChannelIndex = 0; }
     /// <summary>Indices of the brep's edges that bound this face.</summary>
     public int[] AdjacentEdges()
     {

@@ -752,6 +752,32 @@ namespace Rhino.Geometry
       }
       return null;
     }
+    /// <summary>
+    /// The offset toward the location, in the curve's plane (world Z as the normal for a curve that is
+    /// not planar), with corners kept sharp (see Offset); the profiles are the lines joining the ends of
+    /// the curve and the offset, and the ribbon the two-rail sweep between them. No centre lines are
+    /// made. Null when the curve cannot be offset.
+    /// </summary>
+    public Curve RibbonOffset(RibbonOffsetParameters parameters, out Curve[] centerlines, out Curve[] profiles, out Brep[] ribbons)
+    {
+      centerlines = new Curve[0]; profiles = null; ribbons = null;
+      if (parameters == null) return null;
+      if (!TryGetPlane(out Plane plane, parameters.OffsetTolerance)) plane = new Plane(PointAtStart, Vector3d.ZAxis);
+      Curve offset = null;
+      foreach (var sign in new[] { 1.0, -1.0 })
+      {
+        var c = Offset(plane, sign * parameters.OffsetDistance, parameters.OffsetTolerance, CurveOffsetCornerStyle.Sharp)?.FirstOrDefault();
+        if (c == null) continue;
+        if (offset == null || !parameters.OffsetLocation.IsValid) { offset = offset ?? c; continue; }
+        offset.ClosestPoint(parameters.OffsetLocation, out double ta);
+        c.ClosestPoint(parameters.OffsetLocation, out double tb);
+        if (c.PointAt(tb).DistanceTo(parameters.OffsetLocation) < offset.PointAt(ta).DistanceTo(parameters.OffsetLocation)) offset = c;
+      }
+      if (offset == null) return null;
+      profiles = new Curve[] { new LineCurve(PointAtStart, offset.PointAtStart), new LineCurve(PointAtEnd, offset.PointAtEnd) };
+      ribbons = Brep.CreateFromSweep(this, offset, profiles, false, parameters.OffsetTolerance);
+      return offset;
+    }
     /// <summary>Pulls onto planar faces (a projection onto the face plane); other faces are not modelled (null).</summary>
     public static Curve[] PullToBrepFace(Curve curve, BrepFace face, double tolerance)
     {

@@ -41,6 +41,11 @@ namespace Rhino.Geometry
       return Compute(parameters, multipleThreads, progress, cancelToken);
     }
 
+    public static HiddenLineDrawing Compute(HiddenLineDrawingParameters parameters, bool multipleThreads)
+    {
+      return Compute(parameters, multipleThreads, null, CancellationToken.None);
+    }
+
     /// <summary>Segments are in drawing coordinates (see WorldToHiddenLine); Flatten puts them on its XY plane.</summary>
     public static HiddenLineDrawing Compute(HiddenLineDrawingParameters parameters, bool multipleThreads, IProgress<double> progress, CancellationToken cancelToken)
     {
@@ -65,8 +70,9 @@ namespace Rhino.Geometry
           var seen = curve.DuplicateCurve();
           seen.Transform(flat);
           if (seen.GetLength() <= parameters.AbsoluteTolerance) continue;
-          var parent = new HiddenLineDrawingObjectCurve(obj, pair.Item2);
+          var parent = new HiddenLineDrawingObjectCurve(obj, pair.Item2, pair.Item3);
           rc.m_segments.Add(new HiddenLineDrawingSegment(rc.m_segments.Count, projected, parent, HiddenLineDrawingSegment.Visibility.Visible));
+          parent.m_segments.Add(rc.m_segments[rc.m_segments.Count - 1]);
         }
       }
       return rc;
@@ -78,17 +84,19 @@ namespace Rhino.Geometry
       return new[] { d.T0, d.Mid, d.T1 }.All(t => plane.DistanceTo(curve.PointAt(t)) > 0);
     }
 
-    static IEnumerable<Tuple<Curve, SilhouetteType>> SourceCurves(GeometryBase geometry)
+    static IEnumerable<Tuple<Curve, SilhouetteType, ComponentIndex>> SourceCurves(GeometryBase geometry)
     {
-      if (geometry is Curve curve) { yield return Tuple.Create(curve, SilhouetteType.None); yield break; }
+      if (geometry is Curve curve) { yield return Tuple.Create(curve, SilhouetteType.None, ComponentIndex.Unset); yield break; }
       if (geometry is Extrusion extrusion) geometry = extrusion.ToBrep();
       if (geometry is Brep brep)
       {
         var naked = brep.DuplicateEdgeCurves(true);
-        foreach (var edge in brep.DuplicateEdgeCurves())
+        var edges = brep.DuplicateEdgeCurves();
+        for (int i = 0; i < edges.Length; i++)
         {
+          var edge = edges[i];
           bool isNaked = naked.Any(n => SameEnds(n, edge));
-          yield return Tuple.Create(edge, isNaked ? SilhouetteType.Boundary : SilhouetteType.Crease);
+          yield return Tuple.Create(edge, isNaked ? SilhouetteType.Boundary : SilhouetteType.Crease, new ComponentIndex(ComponentIndexType.BrepEdge, i));
         }
         yield break;
       }
@@ -103,7 +111,7 @@ namespace Rhino.Geometry
           if (faces.Length == 1) type = SilhouetteType.Boundary;
           else if (faces.Length == 2 && Vector3d.VectorAngle(mesh.FaceNormals[faces[0]], mesh.FaceNormals[faces[1]]) > RhinoMath.ToRadians(1.0)) type = SilhouetteType.Crease;
           else continue;
-          yield return Tuple.Create((Curve)new LineCurve(edges.EdgeLine(i)), type);
+          yield return Tuple.Create((Curve)new LineCurve(edges.EdgeLine(i)), type, new ComponentIndex(ComponentIndexType.MeshTopologyEdge, i));
         }
       }
     }

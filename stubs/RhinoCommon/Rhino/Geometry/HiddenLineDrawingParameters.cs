@@ -33,6 +33,11 @@ namespace Rhino.Geometry
       return true;
     }
 
+    /// <summary>Adds the geometry; whether it hides what lies behind it is not modelled (nothing is hidden).</summary>
+    public bool AddGeometry(GeometryBase geometry, Transform xform, object tag, bool occluding) { return AddGeometry(geometry, xform, tag); }
+
+    public bool AddGeometry(GeometryBase geometry, object tag) { return AddGeometry(geometry, Transform.Identity, tag); }
+
     /// <summary>Curves, breps, extrusions and meshes are drawn; other geometry is refused.</summary>
     public bool AddGeometry(GeometryBase geometry, Transform xform, object tag)
     {

@@ -69,7 +69,7 @@ namespace Rhino.Geometry
       m_to = from + d * (max + additionalLength);
       return true;
     }
-    public LineCurve ToNurbsCurve() { return new LineCurve(this); }
+    public NurbsCurve ToNurbsCurve() { return NurbsCurve.CreateFromLine(this); }
     public static bool operator ==(Line a, Line b) { return a.m_from == b.m_from && a.m_to == b.m_to; }
     public static bool operator !=(Line a, Line b) { return !(a == b); }
     public bool Equals(Line other) { return this == other; }

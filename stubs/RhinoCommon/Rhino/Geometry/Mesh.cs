@@ -74,6 +74,8 @@ namespace Rhino.Geometry
         return uses.Count > 0 && uses.Values.All(v => v.Count == 2);
       }
     }
+    /// <summary>Solid when closed: every edge joins two faces.</summary>
+    public bool IsSolid => IsClosed;
     public bool IsManifold(bool topologicalTest, out bool isOriented, out bool hasBoundary)
     {
       var uses = EdgeUses();
@@ -130,6 +132,7 @@ namespace Rhino.Geometry
       m_normals = new List<Vector3f>(other.m_normals); m_face_normals = new List<Vector3f>(other.m_face_normals);
       m_colors = new List<System.Drawing.Color>(other.m_colors);
       m_tcs = new List<Point2f>(other.m_tcs);
+      m_surface_parameters = new List<Point2d>(other.m_surface_parameters);
       m_ngons = new List<MeshNgon>(other.m_ngons);
     }
 
@@ -176,6 +179,8 @@ namespace Rhino.Geometry
       if (m_normals.Count > 0) Normals.ComputeNormals();
     }
     public bool UnifyNormals() { return UnifyFaceOrientation(); }
+    /// <summary>As the three-flag Flip; the stand-in's n-gons keep no boundary direction of their own.</summary>
+    public void Flip(bool vertexNormals, bool faceNormals, bool faceOrientation, bool ngonsBoundaryDirection) { Flip(vertexNormals, faceNormals, faceOrientation); }
     public void Flip(bool vertexNormals, bool faceNormals, bool faceOrientation)
     {
       if (faceOrientation) m_faces = m_faces.Select(f => f.Flip()).ToList();
@@ -332,6 +337,13 @@ namespace Rhino.Geometry
       var list = new List<Mesh>();
       foreach (var f in brep.m_faces)
       {
+        // A planar face with a maximum edge length is triangulated inside (Mesh.MaximumEdgeLength.cs).
+        if (meshingParameters != null && meshingParameters.MaximumEdgeLength > 0
+          && CreateFromPlanarPolygon(f, meshingParameters.MaximumEdgeLength, meshingParameters.MaximumEdgeLength * 1e-6) is Mesh refined)
+        {
+          list.Add(refined);
+          continue;
+        }
         var m = new Mesh();
         m.m_vertices.AddRange(f);
         if (f.Count == 4) m.m_faces.Add(new MeshFace(0, 1, 2, 3));
@@ -391,8 +403,8 @@ namespace Rhino.Geometry
       m.Normals.ComputeNormals();
       return m;
     }
-    /// <summary>The closest point on the faces (within maxDistance when above zero); null when none is that close.</summary>
-    public MeshPoint ClosestMeshPoint(Point3d testPoint, double maxDistance)
+    /// <summary>The closest point on the faces (within maximumDistance when above zero); null when none is that close.</summary>
+    public MeshPoint ClosestMeshPoint(Point3d testPoint, double maximumDistance)
     {
       MeshPoint best = null; double bestD = double.MaxValue;
       for (int i = 0; i < m_faces.Count; i++)
@@ -410,7 +422,7 @@ namespace Rhino.Geometry
           if (d < bestD) { bestD = d; best = new MeshPoint(this, i, q, new[] { wa, 0.0, wc, wd }); }
         }
       }
-      if (best == null || (maxDistance > 0 && bestD > maxDistance)) return null;
+      if (best == null || (maximumDistance > 0 && bestD > maximumDistance)) return null;
       return best;
     }
     public Point3d ClosestPoint(Point3d testPoint) { return ClosestMeshPoint(testPoint, 0)?.Point ?? Point3d.Unset; }

@@ -93,6 +93,36 @@ namespace Rhino.Geometry
     public bool Rotate(double angle, Vector3d axis, Point3d centerOfRotation) { return Transform(Geometry.Transform.Rotation(angle, axis, centerOfRotation)); }
     public void Flip() { var t = m_x; m_x = m_y; m_y = t; m_z = -m_z; }
     public bool UpdateEquation() { return IsValid; }
+    public Plane Clone() { return this; }
+
+    /// <summary>The extents of the plane where it passes through the box (false when it misses the box).</summary>
+    public bool ExtendThroughBox(BoundingBox box, out Interval s, out Interval t)
+    {
+      s = Interval.Unset; t = Interval.Unset;
+      if (!IsValid || !box.IsValid) return false;
+      var corners = box.GetCorners();
+      var cut = new System.Collections.Generic.List<Point3d>();
+      foreach (var c in corners) if (DistanceTo(c) == 0) cut.Add(c);
+      for (int i = 0; i < 8; i++)
+        for (int j = i + 1; j < 8; j++)
+        {
+          // The box edges join corners that differ in one coordinate.
+          var a = corners[i]; var b = corners[j];
+          int same = (a.X == b.X ? 1 : 0) + (a.Y == b.Y ? 1 : 0) + (a.Z == b.Z ? 1 : 0);
+          if (same != 2) continue;
+          double da = DistanceTo(a), db = DistanceTo(b);
+          if (da * db < 0) cut.Add(a + (b - a) * (da / (da - db)));
+        }
+      if (cut.Count == 0) return false;
+      double s0 = double.MaxValue, s1 = double.MinValue, t0 = double.MaxValue, t1 = double.MinValue;
+      foreach (var p in cut)
+      {
+        ClosestParameter(p, out double u, out double v);
+        s0 = Math.Min(s0, u); s1 = Math.Max(s1, u); t0 = Math.Min(t0, v); t1 = Math.Max(t1, v);
+      }
+      s = new Interval(s0, s1); t = new Interval(t0, t1);
+      return true;
+    }
 
     public static bool operator ==(Plane a, Plane b) { return a.m_origin == b.m_origin && a.m_x == b.m_x && a.m_y == b.m_y && a.m_z == b.m_z; }
     public static bool operator !=(Plane a, Plane b) { return !(a == b); }

@@ -34,6 +34,8 @@ namespace Rhino.Geometry
     }
 
     public Plane Plane => m_plane;
+    /// <summary>The extents along the plane's X (0) or Y (1) axis.</summary>
+    public Interval GetExtents(int direction) { return direction == 0 ? m_x : m_y; }
     Interval? m_du, m_dv; // parameter intervals when set apart from the extents
     public override Interval Domain(int direction) { return direction == 0 ? (m_du ?? m_x) : (m_dv ?? m_y); }
     public override bool SetDomain(int direction, Interval domain)

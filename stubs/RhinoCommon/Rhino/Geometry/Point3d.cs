@@ -49,6 +49,7 @@ namespace Rhino.Geometry
     public static Point3d Add(Point3d point, Vector3d vector) { return point + vector; }
     public static Vector3d Subtract(Point3d a, Point3d b) { return a - b; }
     public static Point3d Multiply(Point3d point, double t) { return point * t; }
+    public static Point3d Divide(Point3d point, double t) { return point / t; }
 
     public static Point3d[] CullDuplicates(System.Collections.Generic.IEnumerable<Point3d> points, double tolerance)
     {

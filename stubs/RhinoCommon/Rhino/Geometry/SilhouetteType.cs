@@ -9,6 +9,8 @@ namespace Rhino.Geometry
     TypeSilhouetteOuter = Tangent | Boundary,
     TypeCrease = Crease,
     /// <summary>Where a plane silhouette or a clipping plane's own outline is meant, and the outline of a section cut.</summary>
-    Plane = 8192, SectionOutline = 16384
+    Plane = 8192, SectionOutline = 16384,
+    /// <summary>A smooth outline of a surface seen edge-on; an edge where a surface meets a clipping plane; an edge where two surfaces meet.</summary>
+    Silhouette = 32768, SCIEdge = 65536, SSIEdge = 131072
   }
 }

@@ -170,8 +170,8 @@ namespace Rhino.Geometry
     /// <summary>The iso-curve at the constant parameter, sampled as a polyline.</summary>
     /// <summary>Shortest paths over a surface are not modelled: null.</summary>
     public Curve ShortPath(Point2d start, Point2d end, double tolerance) { return null; }
-    /// <summary>Fitting a curve through surface points is not modelled: null.</summary>
-    public Curve InterpolatedCurveOnSurfaceUV(IEnumerable<Point2d> points, double tolerance) { return null; }
+    /// <summary>A curve through the surface's points at the (u, v) pairs, interpolated in space: it lies on the surface where the surface is flat.</summary>
+    public Curve InterpolatedCurveOnSurfaceUV(IEnumerable<Point2d> points, double tolerance) { return points == null ? null : Curve.CreateInterpolatedCurve(System.Linq.Enumerable.Select(points, p => PointAt(p.X, p.Y)), 3); }
     public Curve IsoCurve(int direction, double constantParameter)
     {
       var d = Domain(direction == 0 ? 0 : 1);

@@ -43,5 +43,15 @@ namespace Rhino.Geometry
     /// <summary>The principal curvatures, largest first.</summary>
     public double Kappa(int direction) { return m_kappa[direction]; }
     public Vector3d Direction(int direction) { return m_direction[direction]; }
+    /// <summary>The circle that touches the surface along the principal direction, of radius 1/|kappa|, centred along
+    /// the normal; invalid where the curvature is zero.</summary>
+    public Circle OsculatingCircle(int direction)
+    {
+      double k = m_kappa[direction];
+      if (Math.Abs(k) < 1e-15) return Circle.Unset;
+      var center = Point + Normal * (1.0 / k);
+      var plane = new Plane(center, m_direction[direction], Normal);
+      return new Circle(plane, 1.0 / Math.Abs(k));
+    }
   }
 }

@@ -9,6 +9,9 @@ namespace Rhino.Render
     readonly uint m_hash;
     readonly Guid m_owner;
 
+    /// <summary>A signature of its own: it matches only itself.</summary>
+    public PreviewJobSignature() : this(0, 0, 0, Guid.NewGuid()) { }
+
     public PreviewJobSignature(int width, int height, uint renderHash, Guid ownerId)
     {
       m_width = width; m_height = height; m_hash = renderHash; m_owner = ownerId;

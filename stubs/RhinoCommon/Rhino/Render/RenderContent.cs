@@ -33,6 +33,42 @@ namespace Rhino.Render
     public string DisplayName => Name;
     /// <summary>Opens the content in the host's modal content editor: there is no editor here, so the edit is cancelled (null).</summary>
     public RenderContent Edit() { return null; }
+    /// <summary>The buttons of the content instance browser.</summary>
+    public enum ContentInstanceBrowserButtons { None = 0, Ok = 1, OkCancel = 2 }
+    /// <summary>The content instance browser: a dialog listing the document's contents of the kinds, with the one of
+    /// the id selected. True with the selected id when the dialog is accepted (OK, or closed when it has no buttons);
+    /// false when cancelled.</summary>
+    public static bool ShowContentInstanceBrowser(RhinoDoc doc, ref Guid instanceId, RenderContentKind kinds, ContentInstanceBrowserButtons buttons)
+    {
+      if (doc == null) return false;
+      var contents = new List<RenderContent>();
+      if ((kinds & RenderContentKind.Material) != 0) contents.AddRange(doc.RenderMaterials);
+      if ((kinds & RenderContentKind.Environment) != 0) contents.AddRange(doc.RenderEnvironments);
+      if ((kinds & RenderContentKind.Texture) != 0) contents.AddRange(doc.RenderTextures);
+      var list = new Eto.Forms.ListBox { Height = 300, Width = 300 };
+      foreach (var c in contents) list.Items.Add(new Eto.Forms.ListItem { Text = c.DisplayName + " (" + c.Kind + ")", Key = c.Id.ToString() });
+      list.SelectedKey = instanceId.ToString();
+      var dialog = new Eto.Forms.Dialog<bool> { Title = "Content Instance Browser", Resizable = true, Result = buttons == ContentInstanceBrowserButtons.None };
+      var layout = new Eto.Forms.DynamicLayout { Padding = 5, Spacing = new Eto.Drawing.Size(5, 5) };
+      layout.Add(list, yscale: true);
+      if (buttons != ContentInstanceBrowserButtons.None)
+      {
+        dialog.DefaultButton = new Eto.Forms.Button { Text = "OK" };
+        dialog.DefaultButton.Click += (s, e) => dialog.Close(true);
+        var row = new Eto.Forms.StackLayout { Orientation = Eto.Forms.Orientation.Horizontal, Spacing = 5, Items = { dialog.DefaultButton } };
+        if (buttons == ContentInstanceBrowserButtons.OkCancel)
+        {
+          dialog.AbortButton = new Eto.Forms.Button { Text = "Cancel" };
+          dialog.AbortButton.Click += (s, e) => dialog.Close(false);
+          row.Items.Add(dialog.AbortButton);
+        }
+        layout.Add(row);
+      }
+      dialog.Content = layout;
+      if (!dialog.ShowModal()) return false;
+      if (Guid.TryParse(list.SelectedKey, out var selected)) instanceId = selected;
+      return true;
+    }
     /// <summary>The content's icon at the size: nothing is rendered here, so a blank image.</summary>
     public bool Icon(System.Drawing.Size size, out System.Drawing.Bitmap bitmap)
     {
@@ -364,12 +400,14 @@ namespace Rhino.Render
     /// <summary>No native object stands behind the stand-in's content.</summary>
     public IntPtr CppPointer => IntPtr.Zero;
     /// <summary>Raised when a preview made in the background is ready; the stand-in makes its previews at once, so it is not raised.</summary>
-    public event EventHandler<PreviewRenderedEventArgs> PreviewRendered { add { } remove { } }
+    public static event EventHandler<PreviewRenderedEventArgs> PreviewRendered { add { } remove { } }
+    /// <summary>The preview scene for the content, at the appearance's rotation and scale.</summary>
+    public PreviewSceneServer NewPreviewSceneServer(SceneServerData data) { return new PreviewSceneServer(data); }
     /// <summary>A plain preview image: a texture drawn over the unit square, other content filled with its colour (a material's diffuse colour, else grey).</summary>
-    public static System.Drawing.Bitmap GenerateRenderContentPreview(LinearWorkflow lwf, RenderContent c, int width, int height, bool bSuppressLocalMapping, PreviewJobSignature pjs, PreviewAppearance pa, ref PreviewRenderResult result)
+    public static System.Drawing.Bitmap GenerateRenderContentPreview(LinearWorkflow lwf, RenderContent c, int width, int height, bool bSuppressLocalMapping, PreviewJobSignature pjs, PreviewAppearance pa, ref Utilities.PreviewRenderResult result)
     {
       var bitmap = PlainPreview(c, width, height);
-      result = bitmap != null ? PreviewRenderResult.Success : PreviewRenderResult.Failed;
+      result = bitmap != null ? Utilities.PreviewRenderResult.Success : Utilities.PreviewRenderResult.Fail;
       return bitmap;
     }
     /// <summary>The plain preview image, as GenerateRenderContentPreview makes it.</summary>

@@ -31,5 +31,12 @@ namespace Rhino.Render
       var name = ChildSlotNameFromUsage(slot);
       return name == null ? null : FindChild(name) as RenderTexture;
     }
+
+    /// <summary>True when the slot's child slot is on and holds a texture.</summary>
+    public bool GetTextureOnFromUsage(StandardChildSlots slot)
+    {
+      var name = ChildSlotNameFromUsage(slot);
+      return name != null && ChildSlotOn(name);
+    }
   }
 }

@@ -18,13 +18,14 @@ namespace Rhino.Render
     protected RenderMaterial() { }
     internal override string Kind => "material";
 
-    /// <summary>Fills the simple material from the fields "diffuse", "transparency", "shine", "reflectivity", "ior",
+    /// <summary>Fills the simple material from the fields "diffuse" (or the base colour), "transparency", "shine", "reflectivity", "ior",
     /// "emission", "specular", "transparency-color" and "reflectivity-color".</summary>
     public virtual void SimulateMaterial(ref DocObjects.Material simulation, RenderTexture.TextureGeneration tg)
     {
       if (simulation == null) simulation = new DocObjects.Material();
       simulation.Name = Name;
       if (Fields.TryGetValue("diffuse", out Color4f diffuse)) simulation.DiffuseColor = diffuse.AsSystemColor();
+      else if (Fields.TryGetValue(ParameterNames.PhysicallyBased.BaseColor, out Color4f baseColor)) simulation.DiffuseColor = baseColor.AsSystemColor();
       if (Fields.TryGetValue("emission", out Color4f emission)) simulation.EmissionColor = emission.AsSystemColor();
       if (Fields.TryGetValue("specular", out Color4f specular)) simulation.SpecularColor = specular.AsSystemColor();
       if (Fields.TryGetValue("transparency-color", out Color4f tcolor)) simulation.TransparentColor = tcolor.AsSystemColor();

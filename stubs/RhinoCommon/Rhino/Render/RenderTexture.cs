@@ -23,6 +23,11 @@ namespace Rhino.Render
     public bool SetFilename(string filename, RhinoDoc doc, ChangeContexts cc) { Fields.Set("filename", filename ?? string.Empty, cc); return true; }
 
     public bool SetProjectionMode(TextureProjectionMode value, ChangeContexts cc) { Fields.Set("rdk-texture-projection-mode", (int)value, cc); return true; }
+    /// <summary>The projection mode (field "rdk-texture-projection-mode"); mapping channel when unset.</summary>
+    public TextureProjectionMode GetProjectionMode() { return Fields.TryGetValue("rdk-texture-projection-mode", out int v) ? (TextureProjectionMode)v : TextureProjectionMode.MappingChannel; }
+    public bool SetMappingChannel(int value, ChangeContexts cc) { Fields.Set("rdk-texture-mapping-channel", value, cc); return true; }
+    /// <summary>The mapping channel the texture reads (field "rdk-texture-mapping-channel"); 1 when unset.</summary>
+    public int GetMappingChannel() { return Fields.TryGetValue("rdk-texture-mapping-channel", out int v) ? v : 1; }
     public bool SetRepeat(Geometry.Vector3d value, ChangeContexts cc) { Fields.Set("rdk-texture-repeat", value, cc); return true; }
     public bool SetRotation(Geometry.Vector3d value, ChangeContexts cc) { Fields.Set("rdk-texture-rotation", value, cc); return true; }
 

@@ -95,6 +95,54 @@ namespace Rhino.Render
         return Transform.Translation(m_uvw_shift) * r * s;
       }
     }
+    /// <summary>The texture coordinate of a point with its normal: the point taken into the primitive's unit space
+    /// (centred on its offset), then plane (x, y), box (the side facing the normal most), cylinder (angle, height),
+    /// sphere (longitude, latitude) or custom mesh (the mesh's coordinates at its closest point), then the UVW
+    /// transform. Zero when the mapping evaluates no points (surface parameters: the mesh's own coordinates).</summary>
+    public int Evaluate(Point3d p, Vector3d n, out Point3d t)
+    {
+      t = Point3d.Unset;
+      Point3d q;
+      if (MappingType == TextureMappingType.MeshMappingPrimitive)
+      {
+        var mp = m_mesh?.ClosestMeshPoint(p, 0);
+        if (mp == null || m_mesh.TextureCoordinates.Count != m_mesh.Vertices.Count) return 0;
+        var f = m_mesh.Faces[mp.FaceIndex];
+        Point2f a = m_mesh.TextureCoordinates[f.A], b = m_mesh.TextureCoordinates[f.B], c = m_mesh.TextureCoordinates[f.C], d = m_mesh.TextureCoordinates[f.D];
+        q = new Point3d(a.X * mp.T[0] + b.X * mp.T[1] + c.X * mp.T[2] + d.X * mp.T[3], a.Y * mp.T[0] + b.Y * mp.T[1] + c.Y * mp.T[2] + d.Y * mp.T[3], 0);
+      }
+      else
+      {
+        if (!PrimitiveTransform.TryGetInverse(out var inverse)) return 0;
+        var l = inverse * p;
+        var ln = inverse * n;
+        switch (MappingType)
+        {
+          case TextureMappingType.PlaneMapping:
+          case TextureMappingType.OcsMapping:
+            q = new Point3d(l.X + 0.5, l.Y + 0.5, l.Z + 0.5); break;
+          case TextureMappingType.BoxMapping:
+            {
+              double ax = Math.Abs(ln.X), ay = Math.Abs(ln.Y), az = Math.Abs(ln.Z);
+              if (az >= ax && az >= ay) q = new Point3d(l.X + 0.5, l.Y + 0.5, 0);
+              else if (ax >= ay) q = new Point3d(l.Y + 0.5, l.Z + 0.5, 0);
+              else q = new Point3d(l.X + 0.5, l.Z + 0.5, 0);
+              break;
+            }
+          case TextureMappingType.CylinderMapping:
+            q = new Point3d(Math.Atan2(l.Y, l.X) / (2 * Math.PI) + 0.5, l.Z, 0); break;
+          case TextureMappingType.SphereMapping:
+            {
+              double r = Math.Sqrt(l.X * l.X + l.Y * l.Y + l.Z * l.Z);
+              q = new Point3d(Math.Atan2(l.Y, l.X) / (2 * Math.PI) + 0.5, r > 0 ? Math.Asin(Math.Max(-1, Math.Min(1, l.Z / r))) / Math.PI + 0.5 : 0.5, 0);
+              break;
+            }
+          default: return 0;
+        }
+      }
+      t = UvwTransform * q;
+      return 1;
+    }
     public TextureMapping Duplicate() { var t = (TextureMapping)MemberwiseClone(); t.m_mesh = (Mesh)m_mesh?.Duplicate(); return t; }
   }
 }

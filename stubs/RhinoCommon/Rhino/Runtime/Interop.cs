@@ -12,6 +12,11 @@ namespace Rhino.Runtime
       return settings == null ? IntPtr.Zero : GCHandle.ToIntPtr(GCHandle.Alloc(settings));
     }
 
+    public static IntPtr NativeNonConstPointer(Display.DisplayPipeline pipeline)
+    {
+      return pipeline == null ? IntPtr.Zero : GCHandle.ToIntPtr(GCHandle.Alloc(pipeline));
+    }
+
     /// <summary>A handle to the object, read back by the host's native calls.</summary>
     public static IntPtr RhinoObjectConstPointer(DocObjects.RhinoObject rhinoObject)
     {

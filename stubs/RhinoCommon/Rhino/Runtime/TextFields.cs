@@ -46,6 +46,12 @@ namespace Rhino.Runtime
       result = string.Join(Environment.NewLine, lines);
       return true;
     }
+    /// <summary>The formula with its text fields evaluated for an object, which may stand inside blocks: the innermost block instance is the context of the block's fields.</summary>
+    public static bool TryFormat(string formula, RhinoDoc doc, DocObjects.RhinoObject obj, DocObjects.RhinoObject topParentObject, DocObjects.InstanceObject immediateParentObject, out string result)
+    {
+      result = formula == null ? null : RhinoApp.ParseTextField(formula, obj, topParentObject, immediateParentObject);
+      return result != null;
+    }
     /// <summary>Evaluates the text fields of each line of the formula (document-level fields only).</summary>
     public static bool TryParse(string formula, RhinoDoc doc, out List<string> results)
     {

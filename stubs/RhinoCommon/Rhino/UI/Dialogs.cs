@@ -73,6 +73,12 @@ namespace Rhino.UI
       dialog.Content = new Eto.Forms.TableLayout { Spacing = new Eto.Drawing.Size(4, 4), Rows = { new Eto.Forms.Label { Text = message }, new Eto.Forms.TableRow(new Eto.Forms.Scrollable { Content = list }) { ScaleHeight = true }, new Eto.Forms.TableLayout(new Eto.Forms.TableRow(null, ok, cancel)) } };
       return dialog.ShowModal();
     }
+    /// <summary>The print width picker starting at the width; the chosen width, or the given one when it is cancelled.</summary>
+    public static double ShowPrintWidths(string title, string message, double width)
+    {
+      var dialog = new Forms.PrintWidthDialog(title, message, width);
+      return dialog.ShowModal() ? dialog.SelectedWidth : width;
+    }
     /// <summary>The colour picker (an Eto colour dialog); true when a colour was chosen.</summary>
     public static bool ShowColorDialog(ref System.Drawing.Color color) { return ShowColorDialog(ref color, false, null); }
     public static bool ShowColorDialog(ref System.Drawing.Color color, bool includeButtonColors, string dialogTitle)

@@ -6,6 +6,9 @@ namespace Rhino.UI
     // Window sizes and places, kept in the application settings by window type.
     const string WindowPositionsKey = "WindowPositions";
 
+    /// <summary>Whether Eto drawing over a display pipeline that has to be rasterized is drawn in magenta (else skipped).</summary>
+    public static bool ShowRasterizedDrawingInMagenta { get; set; }
+
     /// <summary>Gives the window the host's style (nothing to draw here).</summary>
     public static void UseRhinoStyle(Eto.Forms.Window window) { if (window != null) window.Style = "RhinoStyle"; }
 

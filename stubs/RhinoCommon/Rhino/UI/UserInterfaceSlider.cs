@@ -27,6 +27,12 @@ namespace Rhino.UI
     }
     public event System.EventHandler ValueChanged;
     public int DecimalPlaces { get; set; } = 2;
+    /// <summary>Whether the value is shown beside the slider.</summary>
+    public bool DisplayValue { get; set; } = true;
+    /// <summary>True for a slider lying left to right, false for one standing bottom to top.</summary>
+    public bool HorizontalOrientation { get; set; } = true;
+    /// <summary>The digits shown after the decimal point (the same setting as DecimalPlaces).</summary>
+    public int DigitPrecision { get { return DecimalPlaces; } set { DecimalPlaces = value; } }
     public string ValueAsFormattedString() { return m_value.ToString("F" + DecimalPlaces, System.Globalization.CultureInfo.CurrentCulture); }
   }
 }

@@ -37,6 +37,29 @@ namespace Rhino.UI
       return true;
     }
 
+    /// <summary>Sets one coordinate of a point field when it differs and raises the change of the named property.</summary>
+    protected bool SetPropertyX(double value, ref Geometry.Point3d point, [CallerMemberName] string propertyName = null)
+    {
+      if (point.X == value) return false;
+      point.X = value;
+      RaisePropertyChanged(propertyName);
+      return true;
+    }
+    protected bool SetPropertyY(double value, ref Geometry.Point3d point, [CallerMemberName] string propertyName = null)
+    {
+      if (point.Y == value) return false;
+      point.Y = value;
+      RaisePropertyChanged(propertyName);
+      return true;
+    }
+    protected bool SetPropertyZ(double value, ref Geometry.Point3d point, [CallerMemberName] string propertyName = null)
+    {
+      if (point.Z == value) return false;
+      point.Z = value;
+      RaisePropertyChanged(propertyName);
+      return true;
+    }
+
     /// <summary>The tolerance view models compare edited numbers with before they raise a change.</summary>
     protected const double CompareEpsilon = RhinoMath.SqrtEpsilon;
 

@@ -16,6 +16,8 @@ namespace Rhino.DocObjects.Tables
     public RhinoDoc Document => m_doc;
     /// <summary>Objects not deleted.</summary>
     public int Count => m_objects.Count(o => !o.IsDeleted);
+    /// <summary>The boxes are computed on each read, so no cached box is dropped.</summary>
+    public void InvalidateBoundingBox() { }
     public BoundingBox BoundingBox
     {
       get

@@ -18,6 +18,13 @@ namespace Rhino.Geometry.Collections
     public int[] GetConnectedFaces(int topologyEdgeIndex) { return m_edges[topologyEdgeIndex].Value.ToArray(); }
     public IndexPair GetTopologyVertices(int topologyEdgeIndex) { var k = m_edges[topologyEdgeIndex].Key; return new IndexPair(k.Item1, k.Item2); }
     public bool IsNgonInterior(int topologyEdgeIndex) { return false; }
+    /// <summary>Whether the faces along the edge use separate vertices (at the same positions) at its ends.</summary>
+    public bool IsEdgeUnwelded(int topologyEdgeIndex)
+    {
+      var k = m_edges[topologyEdgeIndex].Key;
+      var ends = m_edges[topologyEdgeIndex].Value.Select(f => m_mesh.m_faces[f].Indices().Where(v => m_mesh.TopologyIndex(v) == k.Item1 || m_mesh.TopologyIndex(v) == k.Item2).OrderBy(v => m_mesh.TopologyIndex(v)).ToArray()).ToList();
+      return ends.Any(e => !e.SequenceEqual(ends[0]));
+    }
     /// <summary>The topology edges around a face.</summary>
     public int[] GetEdgesForFace(int faceIndex)
     {

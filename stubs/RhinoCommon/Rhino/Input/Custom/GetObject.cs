@@ -81,18 +81,21 @@ namespace Rhino.Input.Custom
       return true;
     }
 
-    /// <summary>A piece of a brep typed as "object:e2" (its edge 2) or "object:f0" (its face 0), or a SubD face ("object:f1"), the object by id or name; null for other items.</summary>
+    /// <summary>A piece of a brep typed as "object:e2" (its edge 2) or "object:f0" (its face 0), or a SubD or mesh face ("object:f1"), the object by id or name; null for other items.</summary>
     ObjRef Piece(RhinoDoc doc, string item)
     {
       int colon = item.LastIndexOf(':');
       if (colon <= 0 || colon + 2 > item.Length || !int.TryParse(item.Substring(colon + 2), out int index) || index < 0) return null;
       char kind = char.ToLowerInvariant(item[colon + 1]);
       if (kind != 'e' && kind != 'f') return null;
-      var obj = Matching(doc, item.Substring(0, colon)).FirstOrDefault(o => o.Geometry is Brep || o.Geometry is SubD);
+      var obj = Matching(doc, item.Substring(0, colon)).FirstOrDefault(o => o.Geometry is Brep || o.Geometry is SubD || o.Geometry is Mesh);
       if (obj == null || obj.IsDeleted || obj.IsHidden || (obj.IsLocked && !LockedObjectSelect)) return null;
       // A SubD face is picked as itself when no brep proxy is asked for.
       if (obj.Geometry is SubD subd)
         return kind == 'f' && !ProxyBrepFromSubD && index < subd.Faces.Count ? new ObjRef(obj, new ComponentIndex(ComponentIndexType.SubdFace, index), null) : null;
+      // A mesh face ("object:f3") refers to the whole mesh with the face's component index.
+      if (obj.Geometry is Mesh mesh)
+        return kind == 'f' && index < mesh.Faces.Count ? new ObjRef(obj, new ComponentIndex(ComponentIndexType.MeshFace, index), null) : null;
       var brep = (Brep)obj.Geometry;
       if (kind == 'e' && index < brep.Edges.Count) return new ObjRef(obj, new ComponentIndex(ComponentIndexType.BrepEdge, index), brep.Edges[index]);
       if (kind == 'f' && index < brep.Faces.Count) return new ObjRef(obj, new ComponentIndex(ComponentIndexType.BrepFace, index), brep.Faces[index]);
@@ -101,7 +104,7 @@ namespace Rhino.Input.Custom
     bool PiecePasses(ObjRef piece)
     {
       // An edge is a curve too where edge curves are asked for.
-      var type = piece.Geometry() is BrepEdge ? ObjectType.EdgeFilter | ((GeometryAttributeFilter & GeometryAttributeFilter.EdgeCurve) != 0 ? ObjectType.Curve : ObjectType.None) : ObjectType.Surface;
+      var type = piece.Geometry() is BrepEdge ? ObjectType.EdgeFilter | ((GeometryAttributeFilter & GeometryAttributeFilter.EdgeCurve) != 0 ? ObjectType.Curve : ObjectType.None) : piece.GeometryComponentIndex.ComponentIndexType == ComponentIndexType.MeshFace ? ObjectType.MeshFace : ObjectType.Surface;
       if (GeometryFilter != ObjectType.AnyObject && GeometryFilter != ObjectType.None && (type & GeometryFilter) == 0) return false;
       if (piece.Geometry() is BrepEdge edge && (GeometryAttributeFilter & (GeometryAttributeFilter.TrimmingBoundaryEdge | GeometryAttributeFilter.SurfaceBoundaryEdge)) != 0)
       {

@@ -53,6 +53,9 @@ namespace Rhino.Input.Custom
     /// <summary>Holds picks to the surface (to its closest point).</summary>
     public bool Constrain(Surface surface, bool allowPickingPointOffObject) { m_constraint_surface = surface; return surface != null; }
     Surface m_constraint_surface;
+    /// <summary>Holds picks to the mesh (to its closest point).</summary>
+    public bool Constrain(Mesh mesh, bool allowPickingPointOffObject) { m_constraint_mesh = mesh; return mesh != null; }
+    Mesh m_constraint_mesh;
     /// <summary>The surface the pick is held to, with the pick's parameters on it; null when there is none.</summary>
     public Surface PointOnSurface(out double u, out double v)
     {
@@ -63,7 +66,7 @@ namespace Rhino.Input.Custom
     }
     public Point3d[] GetConstructionPoints() { return m_construction.ToArray(); }
     public bool Constrain(Point3d from, Point3d to) { return Constrain(new Line(from, to)); }
-    public void ClearConstraints() { m_constraint_curve = null; m_constraint_line = null; m_constraint_plane = null; m_constraint_surface = null; }
+    public void ClearConstraints() { m_constraint_curve = null; m_constraint_line = null; m_constraint_plane = null; m_constraint_surface = null; m_constraint_mesh = null; }
     public bool InterruptMouseMove() { return false; }
 
     public event EventHandler<GetPointDrawEventArgs> DynamicDraw;
@@ -84,6 +87,7 @@ namespace Rhino.Input.Custom
     {
       if (m_constraint_curve != null && m_constraint_curve.ClosestPoint(p, out double t)) return m_constraint_curve.PointAt(t);
       if (m_constraint_surface != null && m_constraint_surface.ClosestPoint(p, out double su, out double sv)) return m_constraint_surface.PointAt(su, sv);
+      if (m_constraint_mesh != null) { var mp = m_constraint_mesh.ClosestMeshPoint(p, 0); if (mp != null) return mp.Point; }
       if (m_constraint_line.HasValue) return m_constraint_line.Value.ClosestPoint(p, false);
       if (m_constraint_plane.HasValue) return m_constraint_plane.Value.ClosestPoint(p);
       return p;

@@ -5,8 +5,17 @@ using System.Drawing;
 
 namespace Rhino.UI.Forms
 {
-  public static class PrintDialogUi
+  public class PrintDialogUi
   {
+    /// <summary>The print dialog of the document, with its view model set up from the saved settings (shown by nobody in the stand-in).</summary>
+    public PrintDialogUi(uint documentSerialNumber, PersistentSettings settings)
+    {
+      ViewModel = ViewModels.PrintInterfaceTable.GetViewModelForPrinting(settings, false);
+      ViewModel.Update(documentSerialNumber, settings, false);
+    }
+    /// <summary>The dialog's print settings.</summary>
+    public ViewModels.PrintOptionsViewModel ViewModel { get; }
+
     public static List<ViewModels.PrintFileOptions> EtoExportPdfPrintOptions(uint documentSerialNumber, PersistentSettings settings, bool selectedObjectsOnly)
     {
       var page = DefaultPage(documentSerialNumber, selectedObjectsOnly);

@@ -10,6 +10,8 @@ namespace Rhino.UI.Runtime
     public void PlaySoundFile(string fileName) { LastSoundFile = fileName; }
     /// <summary>The Eto window around a native window handle: the stand-in host has none (null, a dialog then has no owner).</summary>
     public Eto.Forms.Window GetEtoWindow(System.IntPtr handle) { return null; }
+    /// <summary>The Eto control around a native control handle: the stand-in host has no native controls (null).</summary>
+    public Eto.Forms.Control ToEtoControl(System.IntPtr handle) { return null; }
     /// <summary>The Document Properties window showing a page: the stand-in host shows pages in no window (null).</summary>
     public Eto.Forms.Window GetRhinoDocumentPropertiesWindow(Rhino.UI.OptionsDialogPage page) { return null; }
   }

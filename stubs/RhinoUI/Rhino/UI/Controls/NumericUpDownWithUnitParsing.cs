@@ -19,6 +19,9 @@ namespace Rhino.UI.Controls
     public bool AllowLayoutUnits { get; }
     /// <summary>A box that shows the number to full precision (precise).</summary>
     public NumericUpDownWithUnitParsing(bool precise, bool allowLayoutUnits = false, bool useUnitSuffix = false, bool snapForSizingMode = false, bool useKeyDown = false) : this(allowLayoutUnits, useUnitSuffix, snapForSizingMode, useKeyDown) { if (precise) MaximumDecimalPlaces = 15; }
+    /// <summary>A box whose typed text may be a negative number (allowNegative); the limits still hold.</summary>
+    public NumericUpDownWithUnitParsing(bool allowNegative, bool precise = false, bool allowLayoutUnits = false, bool useUnitSuffix = false, bool snapForSizingMode = false, bool useKeyDown = false) : this(precise, allowLayoutUnits, useUnitSuffix, snapForSizingMode, useKeyDown) { AllowNegative = allowNegative; }
+    public bool AllowNegative { get; }
     public bool ShowBorder { get; set; } = true;
     public bool ShowStepper { get; set; } = true;
     /// <summary>True when Enter in the box commits the value rather than going to the dialog's default button.</summary>

@@ -21,6 +21,7 @@ namespace Rhino.UI.Controls
     Decimals = 1024,
     OnEndEditingAndScroll = 2048,
     ValueChanged = 4096,
-    Always = 8192
+    Always = 8192,
+    Focus = 16384
   }
 }

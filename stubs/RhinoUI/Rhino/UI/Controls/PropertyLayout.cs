@@ -3,5 +3,10 @@ namespace Rhino.UI.Controls
 {
   public class PropertyLayout : Eto.Forms.TableLayout
   {
+    /// <summary>Adds a row of a label (an empty cell when null) and the control.</summary>
+    public void AddPropertyRow(string label, Eto.Forms.Control control)
+    {
+      Rows.Add(new Eto.Forms.TableRow(label == null ? new Eto.Forms.TableCell() : new Eto.Forms.TableCell(new Eto.Forms.Label { Text = label }), new Eto.Forms.TableCell(control, true)));
+    }
   }
 }

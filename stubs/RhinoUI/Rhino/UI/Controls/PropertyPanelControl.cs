@@ -22,6 +22,14 @@ namespace Rhino.UI.Controls
     public bool IsInDocumentProperty { get; }
     /// <summary>Lines between the rows (the stand-in draws none).</summary>
     public bool ShowGridLines { get; set; } = true;
+    /// <summary>Whether a header row folds the rows under it (the stand-in keeps them shown).</summary>
+    public bool Collapsible { get; set; }
+    /// <summary>Whether labels too long for their column are clipped (the stand-in draws none).</summary>
+    public bool TruncateLabels { get; set; }
+    /// <summary>The least width of the control column.</summary>
+    public int MinControlColumnWidth { get; set; }
+    /// <summary>Whether all rows take the height of the tallest.</summary>
+    public bool UniformRowHeight { get; set; }
     public bool AllowHorizontalScroll
     {
       get => m_scrollable.ExpandContentWidth == false;

@@ -4,9 +4,13 @@ using Eto.Forms;
 
 namespace Rhino.UI.DialogPanels
 {
+  [System.Runtime.InteropServices.Guid("6b1b9c7e-3f0a-4d52-9a55-0c1f4e2d8a31")]
   public class SelectionFilterUi : Panel
   {
     static readonly List<SelectionFilterUi> s_open = new List<SelectionFilterUi>();
+
+    /// <summary>The panel's id, as the panel registry keys it.</summary>
+    public static System.Guid PanelId => new System.Guid("6b1b9c7e-3f0a-4d52-9a55-0c1f4e2d8a31");
 
     public SelectionFilterUi()
     {

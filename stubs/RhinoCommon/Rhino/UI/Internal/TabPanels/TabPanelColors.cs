@@ -5,5 +5,6 @@ namespace Rhino.UI.Internal.TabPanels
   {
     public static Eto.Drawing.Color BackgroundColor => ThemeSettings.Content.Background;
     public static Eto.Drawing.Color TextColor => ThemeSettings.Content.Text.Enabled;
+    public static Eto.Drawing.Color FrameBackgroundColor => ThemeSettings.Frame.Background;
   }
 }

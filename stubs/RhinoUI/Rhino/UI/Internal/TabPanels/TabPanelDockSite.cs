@@ -7,5 +7,7 @@ namespace Rhino.UI.Internal.TabPanels
     public IO.ControlBarDockLocation Location { get; }
     /// <summary>True when the sidebar hides itself until the pointer reaches its side.</summary>
     public bool AutoHide { get; set; }
+    /// <summary>The sidebar's control, holding its toolbars and panels.</summary>
+    public Eto.Forms.StackLayout Control { get; } = new Eto.Forms.StackLayout();
   }
 }

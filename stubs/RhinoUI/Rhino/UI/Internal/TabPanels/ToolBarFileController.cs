@@ -12,6 +12,17 @@ namespace Rhino.UI.Internal.TabPanels
 
     public ToolBarFileController(RuiFile file) { File = file; }
     public RuiFile File { get; }
+    /// <summary>The file's icon table: each button's icon under the button's id.</summary>
+    public ToolBarFileIcons Icons => new ToolBarFileIcons(File);
+
+    /// <summary>A controller for each loaded toolbar file.</summary>
+    public static ToolBarFileController[] GetControllerList()
+    {
+      var files = new List<ToolBarFileController>();
+      foreach (var file in RuiCache.GlobalInstance.Files)
+        files.Add(new ToolBarFileController(file));
+      return files.ToArray();
+    }
 
     /// <summary>Writes the file's content to the path; throws when it can't.</summary>
     public void WriteRui(string fileName) { new RuiFileSerializer(File).Write(fileName); }

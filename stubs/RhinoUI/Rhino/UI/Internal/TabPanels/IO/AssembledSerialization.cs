@@ -1,6 +1,6 @@
 // Stand-in for the host's toolbar file reader: reads the XML of a toolbar file (RUI) into a RuiFile.
 // <rui id alias><name/><macros><macro id><script/><tooltip/><menu_text/></macro></macros>
-// <toolbars><toolbar id><name/><item id text left right link separator><icon/><dark_icon/></item></toolbar></toolbars>
+// <toolbars><toolbar id><name/><item id text left right link separator><icon id/><dark_icon/></item></toolbar></toolbars>
 // <menus><menu id><name/><item macro/></menu></menus><groups><group id visible><name/><toolbar id/></group></groups></rui>
 using System;
 using System.Collections.Generic;
@@ -73,10 +73,12 @@ namespace Rhino.UI.Internal.TabPanels.IO
             Right = MacroOf(i, "right", macros, result),
             Link = new ToolbarLink(file, i.HasAttribute("link") ? IdOf(i, "link", result) : Guid.Empty),
           };
-          var light = i.SelectSingleNode("icon")?.InnerText;
+          var icon = i.SelectSingleNode("icon") as XmlElement;
+          var light = icon?.InnerText;
           var dark = i.SelectSingleNode("dark_icon")?.InnerText;
           if (!string.IsNullOrEmpty(light))
-            item.Icon = new ToolbarIcon(Convert.FromBase64String(light), string.IsNullOrEmpty(dark) ? null : Convert.FromBase64String(dark));
+            item.Icon = new ToolbarIcon(Convert.FromBase64String(light), string.IsNullOrEmpty(dark) ? null : Convert.FromBase64String(dark),
+              Guid.TryParse(icon.GetAttribute("id"), out var iconId) ? iconId : Guid.Empty);
           toolbar.Items.Add(item);
         }
         file.Toolbars.Add(toolbar);

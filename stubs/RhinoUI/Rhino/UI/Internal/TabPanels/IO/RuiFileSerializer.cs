@@ -116,7 +116,13 @@ namespace Rhino.UI.Internal.TabPanels.IO
       if (!item.Link.IsEmpty())
         xml.WriteAttributeString("link", item.Link.Id.ToString());
       if (item.Icon?.Light != null)
-        xml.WriteElementString("icon", Convert.ToBase64String(item.Icon.Light));
+      {
+        xml.WriteStartElement("icon");
+        if (item.Icon.Id != Guid.Empty)
+          xml.WriteAttributeString("id", item.Icon.Id.ToString());
+        xml.WriteString(Convert.ToBase64String(item.Icon.Light));
+        xml.WriteEndElement();
+      }
       if (item.Icon?.Dark != null)
         xml.WriteElementString("dark_icon", Convert.ToBase64String(item.Icon.Dark));
       xml.WriteEndElement();

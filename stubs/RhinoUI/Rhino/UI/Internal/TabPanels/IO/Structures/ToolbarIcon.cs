@@ -1,4 +1,5 @@
 // Stand-in for a toolbar button's icon: the PNG images a toolbar file holds for light and dark colours.
+using System;
 using System.IO;
 
 namespace Rhino.UI.Internal.TabPanels.IO.Structures
@@ -6,6 +7,9 @@ namespace Rhino.UI.Internal.TabPanels.IO.Structures
   public class ToolbarIcon
   {
     public ToolbarIcon(byte[] light, byte[] dark) { Light = light; Dark = dark; }
+    public ToolbarIcon(byte[] light, byte[] dark, Guid id) : this(light, dark) { Id = id; }
+    /// <summary>The icon's own id, as the file stores it with the icon; empty when the file gives none.</summary>
+    public Guid Id { get; }
     public byte[] Light { get; }
     /// <summary>The dark-mode image; null when the file holds only the light one.</summary>
     public byte[] Dark { get; }

@@ -1,5 +1,7 @@
 // Stand-in for the host's standard Eto fonts.
-namespace Rhino.UI
+using Rhino.UI;
+
+namespace Rhino.Resources
 {
   public static class EtoFonts
   {
@@ -10,6 +12,9 @@ namespace Rhino.UI
     public static Eto.Drawing.Font SmallBoldFont => GetUiFont(Fonts.Style.Bold, Fonts.Size.Small);
     public static Eto.Drawing.Font BoldHeadingFont => GetUiFont(Fonts.Style.Bold, Fonts.Size.Large);
     public static Eto.Drawing.Font HeadingFont => GetUiFont(Fonts.Style.Normal, Fonts.Size.Large);
+
+    /// <summary>The UI font family in the style, in the normal size.</summary>
+    public static Eto.Drawing.Font GetUiFont(Fonts.Style style) { return GetUiFont(style, Fonts.Size.Normal); }
 
     /// <summary>The UI font family in the style and size.</summary>
     public static Eto.Drawing.Font GetUiFont(Fonts.Style style, Fonts.Size size)
