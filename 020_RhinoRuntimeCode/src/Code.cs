@@ -61,6 +61,17 @@ namespace Rhino.Runtime.Code
     protected abstract void Execute(RunContext context);
     protected abstract Task ExecuteAsync(RunContext context);
 
+    /// <summary>
+    /// Runs the script's body between the call and return frames a traced run (profile, debug) records.
+    /// </summary>
+    protected static void TraceRun(IExecTracer tracer, RunContext context, ExecFrameId frameId, Action run)
+    {
+      var threadId = new ExecThreadId(Thread.CurrentThread);
+      tracer?.Trace(new ExecFrameWithScope(context.Id, threadId, frameId, CodeReference.Empty, ExecEvent.Call, ExecException.Empty));
+      run();
+      tracer?.Trace(ExecFrame.OnReturn(context.Id, threadId, frameId, CodeReference.Empty, ExecException.Empty));
+    }
+
     #endregion
 
     #region Clone

@@ -39,6 +39,19 @@ namespace Tests
     }
 
     [Fact]
+    public void ProfiledPython3ScriptRecordsItsRun()
+    {
+      var code = RhinoCode.CreateCode("#! python 3\nx = 1 + 2\n");
+      var profiler = new QueryProfiler();
+      profiler.Queries.Add(new TimingQuery());
+      code.Profiler = profiler;
+
+      code.Profile(new ProfileContext("profiled"));
+
+      Assert.Equal(1, profiler.Results.GetRunCount());
+    }
+
+    [Fact]
     public void EditorProfilesAsyncScript()
     {
       EtoPlatform.Start();

@@ -98,7 +98,7 @@ namespace Rhino.Runtime.Code.Languages.Python
         foreach (var name in context.Inputs.Parameters)
           scope.Set(name, context.Inputs.Get(name));
 
-        scope.Execute(m_compiled);
+        TraceRun(m_tracer, context, new ExecFrameId(ScriptPath), () => scope.Execute(m_compiled));
 
         foreach (var name in context.Outputs.Parameters)
           if (scope.TryGet(name, out PyObject value))
@@ -183,7 +183,8 @@ namespace Rhino.Runtime.Code.Languages.Python
         scope.Exec("import sys\nsys.stdout = sys.__rhinocode_stdout__\n");
     }
 
-    protected override void BeginTrace(IExecTracer tracer) { }
-    protected override void EndTrace() { }
+    IExecTracer m_tracer;
+    protected override void BeginTrace(IExecTracer tracer) => m_tracer = tracer;
+    protected override void EndTrace() => m_tracer = null;
   }
 }

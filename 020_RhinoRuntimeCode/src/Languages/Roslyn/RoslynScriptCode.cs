@@ -124,12 +124,7 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
         inputs[name] = context.Inputs.Get(name);
       var outputs = new Dictionary<string, object>();
 
-      // A traced run (profile, debug) records the call of the script method and its return.
-      var frameId = new ExecFrameId(m_entry);
-      var threadId = new ExecThreadId(System.Threading.Thread.CurrentThread);
-      m_tracer?.Trace(new ExecFrameWithScope(context.Id, threadId, frameId, CodeReference.Empty, ExecEvent.Call, ExecException.Empty));
-      m_entry.Invoke(null, new object[] { inputs, outputs });
-      m_tracer?.Trace(ExecFrame.OnReturn(context.Id, threadId, frameId, CodeReference.Empty, ExecException.Empty));
+      TraceRun(m_tracer, context, new ExecFrameId(m_entry), () => m_entry.Invoke(null, new object[] { inputs, outputs }));
 
       foreach (var output in outputs)
         context.Outputs.Set(output.Key, output.Value);

@@ -8,5 +8,6 @@ namespace QWhale.Editor
         public Color LineNumbersForeColor { get; set; }
         public int LineNumbersLeftIndent { get; set; }
         public GutterOptions Options { get; set; }
+        public bool Visible { get; set; } = true;
     }
 }

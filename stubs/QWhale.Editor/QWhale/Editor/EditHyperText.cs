@@ -4,5 +4,6 @@ namespace QWhale.Editor
     public class EditHyperText
     {
         public bool HighlightHyperText { get; set; }
+        public bool ShowHints { get; set; }
     }
 }

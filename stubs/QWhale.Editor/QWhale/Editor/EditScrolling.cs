@@ -4,6 +4,8 @@ namespace QWhale.Editor
     public class EditScrolling
     {
         public int UpdateCount { get; private set; }
+        public ScrollingOptions Options { get; set; }
+        public System.Windows.Forms.RichTextBoxScrollBars ScrollBars { get; set; }
         public void BeginUpdate() { UpdateCount++; }
         public void EndUpdate() { if (UpdateCount > 0) UpdateCount--; }
     }

@@ -3,6 +3,8 @@ namespace QWhale.Editor
 {
     public class EditSelection
     {
+        public SelectionOptions Options { get; set; }
+
         public void SmartFormatDocument()
         {
         }

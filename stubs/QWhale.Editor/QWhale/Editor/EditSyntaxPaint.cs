@@ -6,5 +6,6 @@ namespace QWhale.Editor
     public class EditSyntaxPaint
     {
         public Color ReadonlyBackColor { get; set; }
+        public bool SyntaxErrorsHints { get; set; }
     }
 }

@@ -30,6 +30,7 @@ namespace QWhale.Editor
         }
 
         public event EventHandler<CodeCompletionArgs> NeedCodeCompletion;
+        public event EventHandler<CustomDrawEventArgs> CustomDraw;
 
         public bool AutoCorrection { get; set; }
         public EditBraces Braces { get; private set; }
@@ -45,6 +46,13 @@ namespace QWhale.Editor
         public EditLines Lines { get { return lines; } }
         public ILexer Lexer { get; set; }
         public bool Modified { get; set; }
+        public bool AcceptReturns { get; set; }
+        public bool AcceptTabs { get; set; }
+        public QWhale.Common.EditBorderStyle BorderStyle { get; set; }
+        public char[] CodeCompletionChars { get; set; }
+        public TextSource.IndentOptions IndentOptions { get; set; }
+        public TextSource.NavigateOptions NavigateOptions { get; set; }
+        public bool SingleLineMode { get; set; }
 
         public override string Text
         {
