@@ -16,12 +16,7 @@ namespace Rhino.Geometry
       if (loop.Count > 1 && loop[0].DistanceTo(loop[loop.Count - 1]) <= tolerance) loop.RemoveAt(loop.Count - 1);
       if (loop.Count < 3) return null;
       // Newell's normal of the polygon: the loop turns counter-clockwise about it.
-      var normal = Vector3d.Zero;
-      for (int i = 0; i < loop.Count; i++)
-      {
-        var a = loop[i]; var b = loop[(i + 1) % loop.Count];
-        normal += new Vector3d((a.Y - b.Y) * (a.Z + b.Z), (a.Z - b.Z) * (a.X + b.X), (a.X - b.X) * (a.Y + b.Y));
-      }
+      var normal = Brep.PolygonNormal(loop);
       if (!normal.Unitize()) return null;
       var plane = new Plane(loop[0], normal);
       double size = loop.Max(p => p.DistanceTo(loop[0]));
