@@ -25,10 +25,11 @@ namespace Tests
         var client = new RealTimeClient(server.EndPoint, "token-1", new Version(2, 5));
         var holder = new ConnectionHolder();
         client.BindClient(holder);
-        var folders = new List<IntegerMessage>();
-        var failed = new List<RawMessage>();
-        client.FolderCreated += m => folders.Add(m);
-        client.AllFailedMessages += m => failed.Add(m);
+        // The client raises its events on its receiving thread.
+        var folders = new System.Collections.Concurrent.ConcurrentQueue<IntegerMessage>();
+        var failed = new System.Collections.Concurrent.ConcurrentQueue<RawMessage>();
+        client.FolderCreated += m => folders.Enqueue(m);
+        client.AllFailedMessages += m => failed.Enqueue(m);
         client.AddActiveProject(7);
 
         client.Connect();

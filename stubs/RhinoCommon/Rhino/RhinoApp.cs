@@ -47,19 +47,39 @@ namespace Rhino
     }
     public static void SetFocusToMainWindow() { }
     public static void RefreshScreen() { }
-    static readonly int s_main_thread = System.Threading.Thread.CurrentThread.ManagedThreadId;
+    static int s_main_thread = System.Threading.Thread.CurrentThread.ManagedThreadId;
     public static bool IsOnMainThread => System.Threading.Thread.CurrentThread.ManagedThreadId == s_main_thread;
     public static bool InvokeRequired => !IsOnMainThread;
-    /// <summary>Runs the method; the stand-in host has one user-interface thread and calls it in place.</summary>
-    public static void InvokeOnUiThread(Delegate method, params object[] args) { method?.DynamicInvoke(args); }
+    /// <summary>The thread that runs the commands is the user-interface thread.</summary>
+    internal static void UseCurrentThreadAsUiThread() { s_main_thread = System.Threading.Thread.CurrentThread.ManagedThreadId; }
+    static readonly Queue<Action> s_posted = new Queue<Action>();
+    /// <summary>On the user-interface thread the method runs at once; from another thread it is queued, and the
+    /// user-interface thread runs it when it waits or idles.</summary>
+    public static void InvokeOnUiThread(Delegate method, params object[] args)
+    {
+      if (method == null) return;
+      if (IsOnMainThread) { method.DynamicInvoke(args); return; }
+      lock (s_posted) s_posted.Enqueue(() => method.DynamicInvoke(args));
+    }
+    /// <summary>Runs what other threads queued for the user-interface thread.</summary>
+    internal static void RunPosted()
+    {
+      if (!IsOnMainThread) return;
+      for (; ; )
+      {
+        Action posted;
+        lock (s_posted) { if (s_posted.Count == 0) return; posted = s_posted.Dequeue(); }
+        posted();
+      }
+    }
     /// <summary>Lets pending window messages run.</summary>
-    public static void Wait() { System.Windows.Forms.Application.DoEvents(); }
-    public static void Wait(int milliseconds) { System.Threading.Thread.Sleep(Math.Max(0, milliseconds)); System.Windows.Forms.Application.DoEvents(); }
+    public static void Wait() { RunPosted(); System.Windows.Forms.Application.DoEvents(); }
+    public static void Wait(int milliseconds) { System.Threading.Thread.Sleep(Math.Max(0, milliseconds)); Wait(); }
     /// <summary>The number of commands running (nested ones count too).</summary>
     public static int InCommand() { return Commands.Command.GetCommandStack().Length; }
     public static event EventHandler Idle;
     public static event EventHandler Closing;
-    internal static void RaiseIdle() { Idle?.Invoke(null, EventArgs.Empty); }
+    internal static void RaiseIdle() { RunPosted(); Idle?.Invoke(null, EventArgs.Empty); }
     internal static void RaiseClosing() { IsClosing = true; Closing?.Invoke(null, EventArgs.Empty); }
     /// <summary>True once the host has begun to close (Closing raised).</summary>
     public static bool IsClosing { get; private set; }

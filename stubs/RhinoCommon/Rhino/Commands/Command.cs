@@ -57,6 +57,7 @@ namespace Rhino.Commands
     /// <summary>Called by the host to run the command.</summary>
     internal Result Run(RhinoDoc doc, RunMode mode)
     {
+      if (s_running.Count == 0) RhinoApp.UseCurrentThreadAsUiThread();
       s_running.Add(this);
       BeginCommand?.Invoke(this, new CommandEventArgs(this, doc, Result.Nothing));
       var rc = Result.Failure;

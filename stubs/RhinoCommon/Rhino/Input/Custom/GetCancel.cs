@@ -1,5 +1,5 @@
 // Stand-in for the host's "wait for a task, Esc cancels" getter: nobody presses Esc here, so it
-// waits for the task and reports its outcome.
+// waits for the task, running what the task queues for the user-interface thread, and reports its outcome.
 using System;
 using System.Threading;
 using System.Threading.Tasks;
@@ -17,7 +17,7 @@ namespace Rhino.Input.Custom
     public string ProgressMessage { get; set; }
     public Commands.Result Wait(Task task, RhinoDoc doc)
     {
-      try { task.Wait(); }
+      try { while (!task.Wait(10)) RhinoApp.Wait(); RhinoApp.Wait(); }
       catch (AggregateException ex) when (ex.InnerException is OperationCanceledException) { ForceResult(GetResult.Cancel); return Commands.Result.Cancel; }
       catch (AggregateException) { ForceResult(GetResult.Cancel); return Commands.Result.Failure; }
       if (task.IsCanceled) { ForceResult(GetResult.Cancel); return Commands.Result.Cancel; }
