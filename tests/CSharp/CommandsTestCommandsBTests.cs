@@ -128,6 +128,19 @@ namespace Tests
     }
 
     [Fact]
+    public void ParallelMeshingGivesTheSameMeshesInEveryTaskAndAddsTheSolid()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("-TestParallelMeshing Duplicate 3");
+        Assert.Contains("Command TestParallelMeshing: Success", s.Text);
+        Assert.Contains("Different meshes among 3 tasks: 0", s.Text);
+        Assert.DoesNotContain("Identical meshes among 3 tasks: 0", s.Text);
+        Assert.IsType<Brep>(Assert.Single(s.Doc.Objects).Geometry);
+      }
+    }
+
+    [Fact]
     public void BrepBooleanRoundTripPassesItsChecksWithTheOutcomeWireValues()
     {
       using (var s = new CommandsTests.Session())

@@ -36,6 +36,7 @@ namespace Tests
         {
           s_registry = new Host.CommandRegistry();
           s_registry.LoadAssembly(typeof(global::Commands.Commands.PointCommand).Assembly, Output);
+          s_registry.LoadAssembly(typeof(Host.CommandRegistry).Assembly, Output);
         }
         Doc = new RhinoDoc();
         RhinoDoc.ActiveDoc = Doc;

@@ -1,4 +1,6 @@
 using System;
+using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using System.Windows.Input;
 using Rhino.DocObjects;
@@ -202,6 +204,29 @@ namespace Tests
       }
     }
     [Fact]
+    public void IsolateLockLocksTheOtherVisibleObjectsAndUnisolateLockUnlocksOnlyThose()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var a = s.Doc.Objects.AddPoint(new Point3d(0, 0, 0));
+        var b = s.Doc.Objects.AddPoint(new Point3d(1, 0, 0));
+        var hidden = s.Doc.Objects.AddPoint(new Point3d(2, 0, 0));
+        var lockedBefore = s.Doc.Objects.AddPoint(new Point3d(3, 0, 0));
+        s.Doc.Objects.Hide(hidden, true);
+        s.Doc.Objects.Lock(lockedBefore, true);
+
+        s.Run("IsolateLock " + a + " \"\"");
+        Assert.Contains("Command IsolateLock: Success", s.Text);
+        Assert.False(s.Doc.Objects.FindId(a).IsLocked);
+        Assert.True(s.Doc.Objects.FindId(b).IsLocked);
+        Assert.True(s.Doc.Objects.FindId(hidden).IsHidden);
+
+        s.Run("UnisolateLock");
+        Assert.False(s.Doc.Objects.FindId(b).IsLocked);
+        Assert.True(s.Doc.Objects.FindId(lockedBefore).IsLocked);
+      }
+    }
+    [Fact]
     public void MigratePlugInsFindsNoEarlierVersionToMigrateFrom()
     {
       using (var s = new CommandsTests.Session())
@@ -209,6 +234,195 @@ namespace Tests
         s.Run("-MigratePlugIns");
         Assert.Contains("No plug-ins found to migrate from previous Rhino version", s.Text);
         Assert.Contains("Command MigratePlugIns: Success", s.Text);
+      }
+    }
+
+    /// <summary>Puts a command's stored settings back as they were.</summary>
+    sealed class KeptSettings : IDisposable
+    {
+      readonly Rhino.PersistentSettings m_settings;
+      readonly Dictionary<string, object> m_values;
+
+      public KeptSettings(string commandName)
+      {
+        m_settings = Commands.CommandsPlugIn.Instance.GetCommands().Single(c => c.EnglishName == commandName).Settings;
+        m_values = new Dictionary<string, object>(m_settings.Settings);
+      }
+
+      public void Dispose()
+      {
+        m_settings.Settings.Clear();
+        foreach (var pair in m_values)
+          m_settings.Settings[pair.Key] = pair.Value;
+      }
+    }
+
+    /// <summary>Three quads in a row: aspect ratios 1, 4 and 2; the second has the only edge longer than 2.</summary>
+    static Guid AddQuads(CommandsTests.Session s)
+    {
+      var mesh = new Mesh();
+      foreach (var x in new[] { 0.0, 1.0, 5.0, 7.0 })
+      {
+        mesh.Vertices.Add(x, 0, 0);
+        mesh.Vertices.Add(x, 1, 0);
+      }
+      for (int i = 0; i < 3; i++)
+        mesh.Faces.AddFace(2 * i, 2 * i + 2, 2 * i + 3, 2 * i + 1);
+      return s.Doc.Objects.AddMesh(mesh);
+    }
+
+    [Fact]
+    public void SelMeshFacesByAspectRatioSelectsTheFacesAtOrAboveTheTypedRatio()
+    {
+      using (var s = new CommandsTests.Session())
+      using (new KeptSettings("SelMeshFacesByAspectRatio"))
+      {
+        var id = AddQuads(s);
+        s.Run("-SelMeshFacesByAspectRatio " + id + " 2 \"\"");
+        var picked = s.Doc.Objects.FindId(id).GetSelectedSubObjects();
+        Assert.Equal(new[] { 1, 2 }, picked.Select(c => c.Index).OrderBy(i => i).ToArray());
+        Assert.All(picked, c => Assert.Equal(ComponentIndexType.MeshFace, c.ComponentIndexType));
+      }
+    }
+
+    [Fact]
+    public void ExtractMeshFacesByEdgeLengthMovesTheFacesWithALongerEdgeToANewMesh()
+    {
+      using (var s = new CommandsTests.Session())
+      using (new KeptSettings("ExtractMeshFacesByEdgeLength"))
+      {
+        var id = AddQuads(s);
+        s.Run("-ExtractMeshFacesByEdgeLength " + id + " SelectFaces=LongerThanEdgeLength EdgeLength=3 \"\"");
+        Assert.Contains("Command ExtractMeshFacesByEdgeLength: Success", s.Text);
+        Assert.Equal(2, ((Mesh)s.Doc.Objects.FindId(id).Geometry).Faces.Count);
+        var extracted = s.Doc.Objects.OfType<MeshObject>().Single(o => o.Id != id).MeshGeometry;
+        Assert.Equal(1, extracted.Faces.Count);
+        Assert.Equal(4.0, extracted.Area(), 9);
+      }
+    }
+
+    [Fact]
+    public void QuadrangulateMeshJoinsTrianglePairsOnlyWithinThePlanarityAngle()
+    {
+      using (var s = new CommandsTests.Session())
+      using (new KeptSettings("QuadrangulateMesh"))
+      {
+        // A flat square and one folded by 45 degrees along its diagonal, each of two triangles.
+        Guid AddPair(double fold)
+        {
+          var mesh = new Mesh();
+          mesh.Vertices.Add(0, 0, 0);
+          mesh.Vertices.Add(1, 0, 0);
+          mesh.Vertices.Add(1, 1, 0);
+          mesh.Vertices.Add(0, 1, fold);
+          mesh.Faces.AddFace(0, 1, 2);
+          mesh.Faces.AddFace(0, 2, 3);
+          return s.Doc.Objects.AddMesh(mesh);
+        }
+        var flat = AddPair(0);
+        var folded = AddPair(1);
+        s.Run("-QuadrangulateMesh " + flat + " " + folded + " \"\" Planarity=5 \"\"");
+        var quad = Assert.Single(((Mesh)s.Doc.Objects.FindId(flat).Geometry).Faces);
+        Assert.True(quad.IsQuad);
+        Assert.Equal(2, ((Mesh)s.Doc.Objects.FindId(folded).Geometry).Faces.Count);
+      }
+    }
+
+    [Fact]
+    public void SelKeyValueSelectsTheObjectsWhoseMatchingKeyHoldsAMatchingValue()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var a = s.Doc.Objects.AddPoint(new Point3d(0, 0, 0));
+        var b = s.Doc.Objects.AddPoint(new Point3d(1, 0, 0));
+        var c = s.Doc.Objects.AddPoint(new Point3d(2, 0, 0));
+        s.Doc.Objects.FindId(a).Attributes.SetUserString("Part", "A-1");
+        s.Doc.Objects.FindId(b).Attributes.SetUserString("Part", "B-2");
+        s.Doc.Objects.FindId(c).Attributes.SetUserString("Maker", "A-1");
+        s.Run("SelKeyValue pa* a-?");
+        Assert.Equal(new[] { a }, s.Doc.Objects.GetSelectedObjects(false, false).Select(o => o.Id).ToArray());
+      }
+    }
+
+    [Fact]
+    public void SelNamedSelectionSelectsASavedSelectionByTypedName()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var a = s.Doc.Objects.AddPoint(new Point3d(0, 0, 0));
+        var b = s.Doc.Objects.AddPoint(new Point3d(1, 0, 0));
+        s.Doc.Objects.FindId(b).Select(true);
+        s.Run("-NamedSelections Save Far");
+        s.Doc.Objects.UnselectAll();
+        s.Run("-SelNamedSelection Far");
+        Assert.Contains("Command SelNamedSelection: Success", s.Text);
+        Assert.Equal(new[] { b }, s.Doc.Objects.GetSelectedObjects(false, false).Select(o => o.Id).ToArray());
+      }
+    }
+
+    [Fact]
+    public void HatchPatternImportReplacesAPatternOfTheSameNameAndExportAndDeleteWork()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var folder = Path.Combine(Path.GetTempPath(), "hatch-" + Guid.NewGuid().ToString("N"));
+        Directory.CreateDirectory(folder);
+        try
+        {
+          var one = Path.Combine(folder, "one.pat");
+          var two = Path.Combine(folder, "two.pat");
+          File.WriteAllText(one, "*Brick, courses\n0, 0,0, 0,0.5\n");
+          File.WriteAllText(two, "*Brick, courses\n0, 0,0, 0,0.5\n90, 0,0, 0,0.5\n");
+          s.Run("-HatchPattern Import " + one + " \"\"");
+          Assert.Equal(1, s.Doc.HatchPatterns.FindName("Brick").HatchLineCount);
+          // A pattern of a name the document has already replaces it.
+          s.Run("-HatchPattern Import " + two + " \"\"");
+          Assert.Equal(2, s.Doc.HatchPatterns.FindName("Brick").HatchLineCount);
+
+          var exported = Path.Combine(folder, "out.pat");
+          s.Run("-HatchPattern Export Brick " + exported + " \"\"");
+          Assert.Equal(2, Assert.Single(HatchPattern.ReadFromFile(exported, true)).HatchLineCount);
+
+          s.Run("-HatchPattern Delete Brick \"\"");
+          Assert.Null(s.Doc.HatchPatterns.FindName("Brick"));
+        }
+        finally
+        {
+          Directory.Delete(folder, true);
+        }
+      }
+    }
+
+    [Fact]
+    public void ClearDrawOrderPutsThePickedObjectsBackToTheDefaultOrder()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var a = s.Doc.Objects.FindId(s.Doc.Objects.AddPoint(new Point3d(0, 0, 0)));
+        var b = s.Doc.Objects.FindId(s.Doc.Objects.AddPoint(new Point3d(1, 0, 0)));
+        a.Attributes.DisplayOrder = 3;
+        a.CommitChanges();
+        b.Attributes.DisplayOrder = -2;
+        b.CommitChanges();
+        s.Run("ClearDrawOrder " + a.Id + " \"\"");
+        Assert.Equal(0, s.Doc.Objects.FindId(a.Id).Attributes.DisplayOrder);
+        Assert.Equal(-2, s.Doc.Objects.FindId(b.Id).Attributes.DisplayOrder);
+      }
+    }
+
+    [Fact]
+    public void DraftAngleAnalysisTurnsTheModeOnForThePickedSolid()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var box = s.Doc.Objects.AddBrep(Brep.CreateFromBox(new BoundingBox(0, 0, 0, 1, 1, 1)));
+        var point = s.Doc.Objects.AddPoint(new Point3d(5, 0, 0));
+        s.Run("-DraftAngleAnalysis " + box + " \"\"");
+        Assert.Contains("Command DraftAngleAnalysis: Success", s.Text);
+        var mode = Rhino.Display.VisualAnalysisMode.Find(Rhino.Display.VisualAnalysisMode.RhinoDraftAngleAnalysisModeId);
+        Assert.True(s.Doc.Objects.FindId(box).InVisualAnalysisMode(mode));
+        Assert.False(s.Doc.Objects.FindId(point).InVisualAnalysisMode());
+        s.Doc.Objects.FindId(box).EnableVisualAnalysisMode(mode, false);
       }
     }
   }

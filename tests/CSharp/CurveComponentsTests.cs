@@ -35,6 +35,8 @@ namespace Tests
     const string Make2D = "{96E40F6B-BA46-4102-BF15-EBF90471F4A0}";
 
     static readonly LineCurve Line10 = new LineCurve(new Point3d(0, 0, 0), new Point3d(10, 0, 0));
+    // BiArc is used directly: the library must be loaded by the component server first.
+    static readonly object Server = Grasshopper.Instances.ComponentServer;
 
     [Fact]
     public void PrimitivesMakeACircleFromCentreNormalAndRadius()
@@ -280,6 +282,48 @@ namespace Tests
       var used = (Grasshopper.Rhinoceros.ModelMeshingParameters)settings.VolatileData.AllData(true).Single();
       Assert.True(used.ToMeshingParameters(null).SimplePlanes);
       Assert.Equal(new Point3d(2, 2, 2), ((Mesh)Values(c, 0).Single()).GetBoundingBox(true).Max);
+    }
+
+    static void SameDirection(Vector3d expected, Vector3d actual)
+    {
+      expected.Unitize();
+      actual.Unitize();
+      Assert.True((expected - actual).Length < 1e-9, $"{expected} != {actual}");
+    }
+
+    [Fact]
+    public void BiArcJoinsTwoPointsWithTwoTangentArcs()
+    {
+      Point3d a = new Point3d(0, 0, 0), b = new Point3d(10, 0, 0);
+      Vector3d ta = new Vector3d(1, 1, 0), tb = new Vector3d(1, 0, 0);
+      Assert.True(CurveComponents.BiArc.Solve(a, ta, b, tb, out var arc0, out var arc1, out var curve));
+      Assert.True(arc0.IsValid && arc1.IsValid);
+      Assert.Equal(0.0, arc0.StartPoint.DistanceTo(a), 9);
+      Assert.Equal(0.0, arc1.EndPoint.DistanceTo(b), 9);
+      Assert.Equal(0.0, arc0.EndPoint.DistanceTo(arc1.StartPoint), 9);
+      SameDirection(ta, arc0.TangentAt(arc0.AngleDomain.T0));
+      SameDirection(arc0.TangentAt(arc0.AngleDomain.T1), arc1.TangentAt(arc1.AngleDomain.T0));
+      SameDirection(tb, arc1.TangentAt(arc1.AngleDomain.T1));
+      Assert.IsType<PolyCurve>(curve);
+      Assert.Equal(0.0, curve.PointAtEnd.DistanceTo(b), 9);
+    }
+
+    [Fact]
+    public void BiArcWithoutAStartTangentIsOneArcFromTheEndTangentRunningForwards()
+    {
+      Point3d a = new Point3d(0, 0, 0), b = new Point3d(10, 0, 0);
+      Vector3d tb = new Vector3d(0, -1, 0);
+      Assert.True(CurveComponents.BiArc.Solve(a, Vector3d.Zero, b, tb, out var arc0, out var arc1, out var curve));
+      Assert.False(arc0.IsValid);
+      // A half circle over the chord that ends heading down along tb.
+      Assert.Equal(5.0, arc1.Radius, 9);
+      Assert.Equal(0.0, arc1.StartPoint.DistanceTo(a), 9);
+      SameDirection(tb, arc1.TangentAt(arc1.AngleDomain.T1));
+      Assert.Equal(0.0, curve.PointAtStart.DistanceTo(a), 9);
+      Assert.Equal(0.0, curve.PointAtEnd.DistanceTo(b), 9);
+      // Without either tangent there is nothing to solve.
+      Assert.False(CurveComponents.BiArc.Solve(a, Vector3d.Zero, b, Vector3d.Zero, out _, out _, out curve));
+      Assert.Null(curve);
     }
 
     static System.Collections.Generic.IEnumerable<System.Windows.Forms.Control> Descendants(System.Windows.Forms.Control root)

@@ -137,6 +137,21 @@ namespace Tests
     }
 
     [Fact]
+    public void WatchedVariableIsModifiedOnlyWhenItsValueChanges()
+    {
+      var list = new System.Collections.Generic.List<int> { 1, 2 };
+      var watch = new Rhino.Runtime.Code.Execution.Debugging.DebugExpressionVariableResult(new ExecVariable("xs", list));
+      Assert.Equal("xs", watch.Expression.ExpressionString);
+
+      Assert.Same(watch, watch.WithValue(new ExecVariable("xs", list)));
+      list.Add(3);
+      var changed = watch.WithValue(new ExecVariable("xs", list));
+      Assert.NotSame(watch, changed);
+      Assert.True(changed.IsModified);
+      Assert.Equal(3, changed.Expand().Count(r => r.Expression.ExpressionString.StartsWith("[")));
+    }
+
+    [Fact]
     public void Python3PrintGoesToTheRunOutputStream()
     {
       var code = RhinoCode.CreateCode("#! python 3\nprint('hello', 1 + 2)\n");

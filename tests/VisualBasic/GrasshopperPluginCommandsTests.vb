@@ -96,7 +96,7 @@ Public Class GrasshopperPluginCommandsTests
                                 "GrasshopperRegisterExtensions", "GrasshopperUnloadPlugin", "GrasshopperGetSDKDocumentation",
                                 "GrasshopperAppStore", "GrasshopperSwarm", "GrasshopperFolders", "GrasshopperProcessProperties",
                                 "GrasshopperMarkovChainDescription", "GrasshopperComponentList", "GrasshopperFlattenAllParameters",
-                                "GrasshopperPlaceAllComponents"}
+                                "GrasshopperPlaceAllComponents", "GrasshopperPanel"}
       Assert.Contains(name, names)
     Next
     Assert.DoesNotContain("is registered already", GrasshopperPluginTests.PluginLog.ToString())
@@ -306,13 +306,32 @@ Public Class GrasshopperPluginCommandsTests
   <Fact>
   Public Sub AppStoreOpensTheStoreDialog()
     Dim buttons As String() = Nothing
+    Dim products As Integer = -1
     Dim output As String = RunAnswering(Of Grasshopper.GUI.GH_AppStoreTestDialog)("GrasshopperAppStore", Function(f) True,
       Sub(dialog)
-        buttons = Named(Of ToolStrip)(dialog, "tlbBrowser").Items.Cast(Of ToolStripItem)().Select(Function(item) item.Text).ToArray()
+        Dim tools As ToolStrip = Named(Of ToolStrip)(dialog, "tlbBrowser")
+        buttons = tools.Items.Cast(Of ToolStripItem)().Select(Function(item) item.Text).ToArray()
+        tools.Items("btnLoadProducts").PerformClick()
+        products = Named(Of ListView)(dialog, "lstBrowser").Items.Count
         dialog.Close()
       End Sub)
     Assert.Contains("Command GrasshopperAppStore: success", output)
     Assert.Contains("Load Products", buttons)
+    ' The store answers nothing: loading products lists none, so nothing can be bought.
+    Assert.Equal(0, products)
+  End Sub
+
+  <Fact>
+  Public Sub PanelOpensTheRemoteControlPanelOfTheActiveDocument()
+    Dim id As Guid = GetType(Grasshopper.GUI.RemotePanel.RemoteControlPanel).GUID
+    Assert.True(Rhino.UI.Panels.IsPanelRegistered(id))
+    Try
+      Assert.Contains("Command GrasshopperPanel: success", Run("GrasshopperPanel"))
+      Assert.True(Rhino.UI.Panels.IsPanelVisible(id))
+      Assert.IsType(Of Grasshopper.GUI.RemotePanel.RemoteControlPanel)(Rhino.UI.Panels.GetPanel(id))
+    Finally
+      Rhino.UI.Panels.ClosePanel(id)
+    End Try
   End Sub
 
   <Fact>

@@ -87,6 +87,7 @@ Public Class RhinocerosTests
     Assert.Equal(ObjectColorSource.ColorFromObject, rhinoObject.Attributes.ColorSource)
     Assert.Equal(Color.FromArgb(0, 0, 255).ToArgb(), rhinoObject.Attributes.ObjectColor.ToArgb())
     Assert.Equal(ObjectMaterialSource.MaterialFromObject, rhinoObject.Attributes.MaterialSource)
+    Assert.Equal("Steel", host.Materials(rhinoObject.Attributes.MaterialIndex).Name)
     Assert.Equal(5.0, DirectCast(rhinoObject.Geometry, Curve).GetLength(), 6)
   End Sub
 

@@ -282,7 +282,7 @@ namespace Commands.Commands
         {
           // Add signals failure with a negative index. In that case the pattern with the same name
           // is looked up and overwritten.
-          if (doc.HatchPatterns.Add(hatch) < -1)
+          if (doc.HatchPatterns.Add(hatch) < 0)
           {
             var original = doc.HatchPatterns.FindName(hatch.Name);
             if (original != null)

@@ -180,7 +180,8 @@ namespace Commands.Commands
 
         var get_rc = go.Get();
 
-        rc = go.CommandResult();
+        // Enter is a Success here, so the caller commits the previews.
+        rc = get_rc == GetResult.Nothing ? Result.Success : go.CommandResult();
 
         if (rc == Result.Success)
         {

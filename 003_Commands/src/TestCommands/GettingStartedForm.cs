@@ -7,7 +7,7 @@ using Rhino.UI;
 
 
 using Command = Rhino.Commands.Command;
-using DialogResult = Rhino.UI.DialogResult;
+using DialogResult = Eto.Forms.DialogResult;
 namespace Commands.TestCommands
 {
 // Custom-chrome dialog: Rhino's caption bar with collapse/minimize/maximize/close caption

@@ -47,5 +47,32 @@ namespace Commands.UI
     }
 
     public GridView Grid { get; }
+
+    /// <summary>
+    /// An editor for setting values of some types, made for a cell; its data context is the
+    /// setting (EditOptionsViewModel.SettingValue).
+    /// </summary>
+    public abstract class SettingCellType
+    {
+      public abstract bool CanDisplay(System.Type type);
+      public abstract Control OnCreate(CellEventArgs args);
+    }
+
+    /// <summary>A yes/no setting as a check box.</summary>
+    class BoolCellType : SettingCellType
+    {
+      public override bool CanDisplay(System.Type type) => type == typeof(bool);
+
+      public override Control OnCreate(CellEventArgs args)
+      {
+        var box = new CheckBox();
+        box.CheckedBinding.BindDataContext(Binding.Property((EditOptionsViewModel.SettingValue m) => m.Value)
+          .Convert(v => (bool?)(bool.TryParse(v, out var b) && b), c => (c == true).ToString()));
+        return box;
+      }
+    }
+
+    /// <summary>The editors of the setting types that are not edited as plain text.</summary>
+    public static SettingCellType[] CreateTypes() => new SettingCellType[] { new BoolCellType() };
   }
 }

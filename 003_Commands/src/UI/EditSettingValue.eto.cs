@@ -387,7 +387,8 @@ namespace Commands.UI
             }
           }
         }
-      }.BindDataContext(c => c.DataStore, (SettingValueViewModel m) => m.StringDictionary);
+      };
+      grid.BindDataContext(c => c.DataStore, (SettingValueViewModel m) => m.StringDictionary);
       var layout =
         new StackLayout
         {

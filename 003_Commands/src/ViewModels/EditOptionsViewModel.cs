@@ -30,6 +30,18 @@ namespace Commands.ViewModels
         SettingKey = key;
         Type = type;
         m_value = value;
+        DefaultValue = settings != null && settings.TryGetDefault(key, out var defaultValue) ? defaultValue : null;
+      }
+
+      /// <summary>
+      /// A copy of a setting apart from its store (a preview): a value set on the copy is checked
+      /// against the setting's type and kept by the copy only.
+      /// </summary>
+      public SettingValue(SettingValue setting)
+        : this(setting.Owner, null, null, setting.SettingKey, setting.Type, setting.m_value)
+      {
+        Key = setting.Key;
+        DefaultValue = setting.DefaultValue;
       }
 
       /// <summary>The application or plug-in the setting belongs to.</summary>
@@ -38,6 +50,15 @@ namespace Commands.ViewModels
       public string Key { get; }
       public string SettingKey { get; }
       public Type Type { get; }
+      /// <summary>The value the setting has until one is set, as text; null when it has none.</summary>
+      public string DefaultValue { get; }
+      public bool IsEnumType => Type.IsEnum;
+      public bool IsColorType => Type == typeof(System.Drawing.Color) || Type == typeof(Eto.Drawing.Color);
+      public bool IsNumber => Type == typeof(int) || Type == typeof(uint) || Type == typeof(long) || Type == typeof(ulong)
+        || Type == typeof(double) || Type == typeof(float) || Type == typeof(decimal);
+      /// <summary>A text setting that names a folder (its key ends in Folder or Directory).</summary>
+      public bool IsDirectory => Type == typeof(string)
+        && (SettingKey.EndsWith("Folder", StringComparison.OrdinalIgnoreCase) || SettingKey.EndsWith("Directory", StringComparison.OrdinalIgnoreCase));
 
       /// <summary>The value as text; a text that does not read as the setting's type is refused.</summary>
       public string Value
@@ -60,12 +81,12 @@ namespace Commands.ViewModels
       bool Store(string text)
       {
         var culture = CultureInfo.InvariantCulture;
-        if (Type == typeof(bool) && bool.TryParse(text, out var b)) m_settings.SetBool(SettingKey, b);
-        else if (Type == typeof(int) && int.TryParse(text, NumberStyles.Integer, culture, out var i)) m_settings.SetInteger(SettingKey, i);
-        else if (Type == typeof(double) && double.TryParse(text, NumberStyles.Float, culture, out var d)) m_settings.SetDouble(SettingKey, d);
-        else if (Type == typeof(Guid) && Guid.TryParse(text, out var g)) m_settings.SetGuid(SettingKey, g);
-        else if (Type == typeof(string[])) m_settings.SetStringList(SettingKey, (text ?? string.Empty).Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries));
-        else if (Type == typeof(string)) m_settings.SetString(SettingKey, text ?? string.Empty);
+        if (Type == typeof(bool) && bool.TryParse(text, out var b)) m_settings?.SetBool(SettingKey, b);
+        else if (Type == typeof(int) && int.TryParse(text, NumberStyles.Integer, culture, out var i)) m_settings?.SetInteger(SettingKey, i);
+        else if (Type == typeof(double) && double.TryParse(text, NumberStyles.Float, culture, out var d)) m_settings?.SetDouble(SettingKey, d);
+        else if (Type == typeof(Guid) && Guid.TryParse(text, out var g)) m_settings?.SetGuid(SettingKey, g);
+        else if (Type == typeof(string[])) m_settings?.SetStringList(SettingKey, (text ?? string.Empty).Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries));
+        else if (Type == typeof(string)) m_settings?.SetString(SettingKey, text ?? string.Empty);
         else return false;
         return true;
       }

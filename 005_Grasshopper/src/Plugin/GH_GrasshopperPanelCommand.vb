@@ -17,8 +17,8 @@ Namespace Grasshopper.Plugin
     End Function
 
     Public Overrides Function RunCommand(ByVal context As IRhinoCommandContext) As IRhinoCommand.result
-      ' Always reports success, without checking whether the dock bar actually appeared.
-      MRhinoDockBarManager.ShowDockBar(Grasshopper.GUI.RemotePanel.GH_DockBar.BarID(), True, False)
+      ' Always reports success, without checking whether the panel actually appeared.
+      Rhino.UI.Panels.OpenPanel(GetType(GUI.RemotePanel.RemoteControlPanel).GUID)
       Return IRhinoCommand.result.success
     End Function
   End Class

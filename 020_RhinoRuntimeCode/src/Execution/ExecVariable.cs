@@ -119,6 +119,11 @@ namespace Rhino.Runtime.Code.Execution
 
     #region value
     public string GetValueRepr() => m_valueRepr;
+    /// <summary>
+    /// Whether both show the same value text; a value changed in place (a list that grew) shows
+    /// another text while it still equals itself.
+    /// </summary>
+    public bool EqualsValue(ExecVariable other) => other is not null && m_valueRepr == other.m_valueRepr;
     public bool TryGetValue(out object value)
     {
       value = null;

@@ -95,6 +95,12 @@ namespace Rhino
     public void SetDefault(string key, int value) { m_defaults[key] = value; }
     public void SetDefault(string key, double value) { m_defaults[key] = value; }
     public void SetDefault(string key, string value) { m_defaults[key] = value; }
+    /// <summary>The default of a key as text (invariant culture); false when the key has none.</summary>
+    public bool TryGetDefault(string key, out string value)
+    {
+      value = m_defaults.TryGetValue(key, out var v) ? Convert.ToString(v, CultureInfo.InvariantCulture) : null;
+      return value != null;
+    }
     public bool GetBool(string key) { return Get(key, false); }
     public bool GetBool(string key, bool defaultValue) { return Get(key, defaultValue); }
     public bool TryGetBool(string key, out bool value) { return TryGet(key, out value); }

@@ -17,6 +17,9 @@ namespace Commands.Commands.Developer
   {
     public override string EnglishName => "TestCheckSslProtocol";
 
+    /// <summary>The address of the TLS check (a howsmyssl-style JSON answer); a setting, pointed at this machine here.</summary>
+    public static string CheckAddress { get; set; } = "https://localhost/a/check";
+
     /// <summary>
     /// Lets the user pick which HttpClient to build, fetches the howsmyssl check, and prints the
     /// TLS version the server saw next to the one the client handler asked for.
@@ -56,7 +59,7 @@ namespace Commands.Commands.Developer
       {
         // Blocking on .Result wraps a failure in AggregateException, so the inner messages are
         // printed below to show the real cause.
-        jsonStr = client.GetStringAsync("https://www.howsmyssl.com/a/check").Result;
+        jsonStr = client.GetStringAsync(CheckAddress).Result;
       }
       catch (Exception ex)
       {

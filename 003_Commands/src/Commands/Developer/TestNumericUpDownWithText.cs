@@ -184,8 +184,8 @@ namespace Commands.Commands.Developer
 
         var prefix_edit_box = new TextBox
         {
-          TextBinding = { BindDataContext((NumericUpDownWithTextPanelViewModel m) => m.Prefix, DualBindingMode.TwoWay) }
         };
+        prefix_edit_box.TextBinding.BindDataContext((NumericUpDownWithTextPanelViewModel m) => m.Prefix, DualBindingMode.TwoWay);
 
         var invalid_color_dialog_button = new Button
         {
@@ -271,27 +271,27 @@ namespace Commands.Commands.Developer
 
         var alternate_visible_check_box = new CheckBox
         {
-          Text = "Show alternate text",
-          CheckedBinding = { BindDataContext((NumericUpDownWithTextPanelViewModel m) => m.IsAlternateTextVisible, DualBindingMode.TwoWay) }
+          Text = "Show alternate text"
         };
+        alternate_visible_check_box.CheckedBinding.BindDataContext((NumericUpDownWithTextPanelViewModel m) => m.IsAlternateTextVisible, DualBindingMode.TwoWay);
 
         var hide_alternate_check_box = new CheckBox
         {
-          Text = "Hide alternate text when value changes",
-          CheckedBinding = { BindDataContext((NumericUpDownWithTextPanelViewModel m) => m.HideLabelWhenValueChanges, DualBindingMode.TwoWay) }
+          Text = "Hide alternate text when value changes"
         };
+        hide_alternate_check_box.CheckedBinding.BindDataContext((NumericUpDownWithTextPanelViewModel m) => m.HideLabelWhenValueChanges, DualBindingMode.TwoWay);
 
         var want_return_check_box = new CheckBox
         {
-          Text = "WantReturn",
-          CheckedBinding = { BindDataContext((NumericUpDownWithTextPanelViewModel m) => m.WantReturn, DualBindingMode.TwoWay) }
+          Text = "WantReturn"
         };
+        want_return_check_box.CheckedBinding.BindDataContext((NumericUpDownWithTextPanelViewModel m) => m.WantReturn, DualBindingMode.TwoWay);
 
         var enabled_check_box = new CheckBox
         {
-          Text = "Enable controls",
-          CheckedBinding = { BindDataContext((NumericUpDownWithTextPanelViewModel m) => m.EnableChecked, DualBindingMode.TwoWay) }
+          Text = "Enable controls"
         };
+        enabled_check_box.CheckedBinding.BindDataContext((NumericUpDownWithTextPanelViewModel m) => m.EnableChecked, DualBindingMode.TwoWay);
 
         var numeric_up_down_with_unit_parsing = new NumericUpDownWithUnitParsing(true)
         {
@@ -356,9 +356,9 @@ namespace Commands.Commands.Developer
         // either box also flips the other.
         var enable_by_p10_check_box = new CheckBox
         {
-          Text = "Enable order of magnitude control",
-          CheckedBinding = { BindDataContext((NumericUpDownWithTextPanelViewModel m) => m.EnableChecked, DualBindingMode.TwoWay) }
+          Text = "Enable order of magnitude control"
         };
+        enable_by_p10_check_box.CheckedBinding.BindDataContext((NumericUpDownWithTextPanelViewModel m) => m.EnableChecked, DualBindingMode.TwoWay);
 
         var magnitude_stepper = new NumericUpDownByOrderOfMagnitude();
         // Sets the base value through a method call instead of a binding, so this control stays

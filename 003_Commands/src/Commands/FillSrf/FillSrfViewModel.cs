@@ -670,8 +670,8 @@ namespace Commands.Commands.FillSrf
 
         public string SelectedDomainString
         {
-            // Throws if Domain has no display name in _domainChoiceNames.
-            get => _domainChoiceNames[Domain];
+            // A domain without a display name (InitialU, until the picked curves choose one) selects nothing.
+            get => _domainChoiceNames.TryGetValue(Domain, out var name) ? name : null;
             // Matches by localized display name. An unknown name leaves Domain unchanged but still
             // raises both notifications.
             set

@@ -465,10 +465,10 @@ Namespace Grasshopper.Rhinoceros.Render
     Friend Function PushReference(context As PushContentContext, material As Material) As Boolean
 
       ' The default material is never written to the table (see SubPushContent), so it is copied
-      ' as the host's default material, as an unset one is.
+      ' as the host's default material, as an unset one is; a named one keeps its name.
       If Attribs.RenderMaterial Is Nothing OrElse Id = [Default].Id Then
         material.CopyFrom(Material.DefaultMaterial)
-        If Path.IsDefault Then
+        If Not Path.IsDefault AndAlso Path <> [Default].Path Then
           material.Name = CStr(Path)
         End If
         Return True

@@ -23,6 +23,10 @@ namespace Rhino.Runtime.Code.Execution.Debugging
       
       ExpressionString = expression;
     }
+    /// <summary>
+    /// The expression that names a variable: its identifier.
+    /// </summary>
+    public DebugExpression(ExecVariableIdentity id) : this(id.Identifier) { }
 
     #region operators
     public static bool operator ==(DebugExpression left, DebugExpression right)

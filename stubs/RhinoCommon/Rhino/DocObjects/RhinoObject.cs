@@ -188,6 +188,8 @@ namespace Rhino.DocObjects
     /// <summary>The name of the group the object was hidden with, or null.</summary>
     public string HideGroupName => IsHidden ? m_hide_group : null;
     public void RemoveHideGroup() { m_hide_group = null; }
+    /// <summary>The name the object was locked under by the host's Lock command, or null.</summary>
+    internal string m_lock_group;
     public bool IsHighlighted(bool checkSubObjects) { return m_selected != 0; }
 
     public bool CommitChanges()

@@ -29,6 +29,7 @@ namespace Rhino.Geometry
     public bool IsSingleton => m_t0 == m_t1;
 
     public double ParameterAt(double normalizedParameter) { return m_t0 + normalizedParameter * (m_t1 - m_t0); }
+    public Interval ParameterIntervalAt(Interval normalizedInterval) { return new Interval(ParameterAt(normalizedInterval.T0), ParameterAt(normalizedInterval.T1)); }
     /// <summary>Widens the interval by the value at both ends (a decreasing interval stays decreasing).</summary>
     public void Expand(double value)
     {

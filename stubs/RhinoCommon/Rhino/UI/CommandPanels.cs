@@ -4,7 +4,12 @@ namespace Rhino.UI
 {
   public static class CommandPanels
   {
-    public static bool UseEtoCommandUI { get; set; }
+    /// <summary>Saved as "UseEtoCommandUI" in the application's advanced settings (the command bar's AdvancedSettings.Settings).</summary>
+    public static bool UseEtoCommandUI
+    {
+      get { return PersistentSettings.RhinoAppSettings.TryGetChild("AdvancedSettings", out var settings) && settings.GetBool("UseEtoCommandUI", false); }
+      set { PersistentSettings.RhinoAppSettings.AddChild("AdvancedSettings").SetBool("UseEtoCommandUI", value); }
+    }
     public static CommandPromptLocation PromptLocation { get; set; } = CommandPromptLocation.SeparatePanel;
     public static CommandPromptStyle PromptStyle { get; set; } = CommandPromptStyle.Links;
   }

@@ -5,6 +5,8 @@ namespace Rhino.UI
   {
     SeparatePanel = 0,
     Sidebar = 1,
-    CommandHistory = 2
+    CommandHistory = 2,
+    Bottom = 3,
+    Commands = 4
   }
 }

@@ -79,10 +79,21 @@ namespace Rhino.UI
       var dialog = new Forms.PrintWidthDialog(title, message, width);
       return dialog.ShowModal() ? dialog.SelectedWidth : width;
     }
-    /// <summary>The colour picker (an Eto colour dialog); true when a colour was chosen.</summary>
+    static System.EventHandler<GetColorEventArgs> s_custom_color_dialog;
+    /// <summary>Colour requests go to the handler from now on instead of the Eto colour dialog (null: back to it).</summary>
+    public static void SetCustomColorDialog(System.EventHandler<GetColorEventArgs> handler) { s_custom_color_dialog = handler; }
+    /// <summary>The colour picker (an Eto colour dialog, or the custom one set); true when a colour was chosen.</summary>
     public static bool ShowColorDialog(ref System.Drawing.Color color) { return ShowColorDialog(ref color, false, null); }
     public static bool ShowColorDialog(ref System.Drawing.Color color, bool includeButtonColors, string dialogTitle)
     {
+      if (s_custom_color_dialog != null)
+      {
+        var args = new GetColorEventArgs(color, dialogTitle);
+        s_custom_color_dialog(null, args);
+        if (args.SelectedColor.IsEmpty) return false;
+        color = args.SelectedColor;
+        return true;
+      }
       var dialog = new Eto.Forms.ColorDialog { Color = Eto.Drawing.Color.FromArgb(color.ToArgb()) };
       if (dialog.ShowDialog((Eto.Forms.Window)null) != Eto.Forms.DialogResult.Ok) return false;
       color = System.Drawing.Color.FromArgb(dialog.Color.ToArgb());

@@ -20,7 +20,7 @@ namespace Rhino.UI
     public static event EventHandler<PanelEventArgs> Show;
     public static event EventHandler<PanelEventArgs> Closed;
 
-    static Guid PanelId(Type type)
+    internal static Guid PanelId(Type type)
     {
       var attr = (System.Runtime.InteropServices.GuidAttribute)Attribute.GetCustomAttribute(type, typeof(System.Runtime.InteropServices.GuidAttribute));
       return attr == null ? type.GUID : new Guid(attr.Value);
@@ -92,6 +92,10 @@ namespace Rhino.UI
     public static Guid OpenPanel(Guid dockBarId, Guid panelId, bool makeSelectedPanel) { OpenPanel(panelId, makeSelectedPanel); return dockBarId; }
     public static void OpenPanel(Type panelType) { OpenPanel(PanelId(panelType)); }
     public static Guid PanelDockBar(Guid panelId) { return IsPanelVisible(panelId) ? panelId : Guid.Empty; }
+    /// <summary>The dock bars of floating containers (Rhino.UI's TabPanelCollection.Float), while their window is open.</summary>
+    internal static readonly HashSet<Guid> FloatingDockBars = new HashSet<Guid>();
+    /// <summary>True for the dock bar of a floating container, or of an open panel.</summary>
+    public static bool DockBarIdInUse(Guid dockBarId) { return FloatingDockBars.Contains(dockBarId) || PanelDockBar(dockBarId) != Guid.Empty; }
 
     public static void ClosePanel(Guid panelId)
     {

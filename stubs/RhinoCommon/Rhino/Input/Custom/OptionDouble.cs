@@ -8,7 +8,8 @@ namespace Rhino.Input.Custom
     public void Dispose() { }
     public OptionDouble(double initialValue, double lowerLimit, double upperLimit)
     {
-      CurrentValue = initialValue; LowerLimit = lowerLimit; UpperLimit = upperLimit; HasLower = HasUpper = true;
+      // An unset limit is no limit.
+      CurrentValue = initialValue; LowerLimit = lowerLimit; UpperLimit = upperLimit; HasLower = lowerLimit != RhinoMath.UnsetValue; HasUpper = upperLimit != RhinoMath.UnsetValue;
     }
     public OptionDouble(double initialValue, bool setLowerLimit, double limit)
     {

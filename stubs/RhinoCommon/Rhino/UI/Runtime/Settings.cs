@@ -5,5 +5,7 @@ namespace Rhino.UI.Runtime
   {
     /// <summary>Seconds a text box waits after the last keystroke before it tells of its new text.</summary>
     public static double TextChangingEventsDelay { get; set; } = 0.25;
+    /// <summary>Seconds a stepper waits after the last step before it tells that stepping is done.</summary>
+    public static double StepEventsDelay { get; set; } = 0.25;
   }
 }

@@ -35,6 +35,18 @@ namespace Rhino.UI.Controls
     public event EventHandler TextChangingDone;
     /// <summary>Raised when a step of the stepper is done.</summary>
     public event EventHandler SteppingDone;
+    /// <summary>Raised when the stepper starts a step (the stand-in's stepper is stepped from code, and raises none).</summary>
+#pragma warning disable 67
+    public event EventHandler SteppingStarted;
+#pragma warning restore 67
+    /// <summary>Raised when typing in the box starts.</summary>
+    public event EventHandler TextChangingStarted;
+    /// <summary>Raised when the box's text (the number as shown) changes.</summary>
+    public event EventHandler TextChanged;
+    /// <summary>The colours of the text: while it is no number, while the alternate text shows, and of the number.</summary>
+    public Eto.Drawing.Color InvalidTextColor { get; set; }
+    public Eto.Drawing.Color AlternateTextColor { get; set; }
+    public Eto.Drawing.Color NumericTextColor { get; set; }
     protected override void OnLostFocus(EventArgs e) { base.OnLostFocus(e); TextChangingDone?.Invoke(this, EventArgs.Empty); }
     public void UseViewModelUnits(ViewModel viewModel) { if (viewModel != null) UnitSystem = viewModel.UnitSystem; }
     /// <summary>Raises the change events held back by the update mode: the stand-in's box holds none (its value is set at once).</summary>
@@ -52,7 +64,7 @@ namespace Rhino.UI.Controls
     /// <summary>Text shown before the number (e.g. a delta sign).</summary>
     public string Prefix { get; set; }
     /// <summary>The box's text: the number as shown.</summary>
-    public string Text { get => Value.ToString(System.Globalization.CultureInfo.InvariantCulture); set { if (double.TryParse(value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out var v)) Value = v; } }
+    public string Text { get => Value.ToString(System.Globalization.CultureInfo.InvariantCulture); set { TextChangingStarted?.Invoke(this, EventArgs.Empty); if (double.TryParse(value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out var v)) Value = v; } }
     /// <summary>True when Enter in the box, inside a panel, commits the value.</summary>
     public bool WantReturnInPanel { get; set; }
     /// <summary>True to show the number as a distance in the set length units.</summary>
@@ -95,6 +107,6 @@ namespace Rhino.UI.Controls
       if ((ValidDirection & (up ? StepperValidDirections.Up : StepperValidDirections.Down)) == 0) return;
       Value = UpdateValueForStepWheelOrDrag(Value, up);
     }
-    protected override void OnValueChanged(EventArgs e) { if (HideAlternateTextWhenValueChanges) IsAlternateTextVisible = false; base.OnValueChanged(e); UpdateValidDirection(); }
+    protected override void OnValueChanged(EventArgs e) { if (HideAlternateTextWhenValueChanges) IsAlternateTextVisible = false; base.OnValueChanged(e); UpdateValidDirection(); TextChanged?.Invoke(this, EventArgs.Empty); }
   }
 }

@@ -22,6 +22,9 @@ namespace Rhino.UI.Controls
     OnEndEditingAndScroll = 2048,
     ValueChanged = 4096,
     Always = 8192,
-    Focus = 16384
+    Focus = 16384,
+    OnValueChange = 32768,
+    OnEnterOrLoseFocus = 65536,
+    WhenDoneChanging = 131072
   }
 }

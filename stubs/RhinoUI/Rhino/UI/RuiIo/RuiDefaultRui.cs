@@ -6,6 +6,9 @@ namespace Rhino.UI.RuiIo
 {
   public static class RuiDefaultRui
   {
+    /// <summary>The ids of the default file's main and standard toolbar groups.</summary>
+    public static readonly System.Guid MainToolBarGroupId = new System.Guid("C3E0A4B6-5D21-4F8E-9B7A-1E2D3C4B5A61");
+    public static readonly System.Guid StandardToolBarGroupId = new System.Guid("C3E0A4B6-5D21-4F8E-9B7A-1E2D3C4B5A62");
     public static RuiFile File
     {
       get

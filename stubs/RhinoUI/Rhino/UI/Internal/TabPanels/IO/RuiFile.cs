@@ -22,6 +22,8 @@ namespace Rhino.UI.Internal.TabPanels.IO
     public List<NewToolBar> Toolbars { get; } = new List<NewToolBar>();
     public List<RuiMenu> Menus { get; } = new List<RuiMenu>();
     public List<RuiToolBarGroup> Groups { get; } = new List<RuiToolBarGroup>();
+    /// <summary>The groups as the public toolbar file API gives them.</summary>
+    public Rhino.UI.RuiIo.RuiToolBarGroups ToolBarGroups => new Rhino.UI.RuiIo.RuiToolBarGroups(this);
     /// <summary>Brings the shown toolbars and menus up to the file's content: the stand-in draws no toolbars.</summary>
     public void SyncRuiFile() { }
     /// <summary>Writes the file's content to the path; throws when it can't.</summary>

@@ -6,6 +6,7 @@ namespace Rhino.UI.Internal.TabPanels.IO.Structures
     public LocalizedText(string english) { English = english ?? string.Empty; }
     public string English { get; set; }
     public string GetText() { return English; }
+    public string Text => English;
     public override string ToString() { return English; }
   }
 }

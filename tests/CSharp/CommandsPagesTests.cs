@@ -1,0 +1,121 @@
+using System;
+using System.Collections;
+using System.Linq;
+using Rhino.Geometry;
+using Rhino.UI;
+using Xunit;
+
+namespace Tests
+{
+  /// <summary>Part 003: the panels and pages the commands plug-in registers that no command test opens, on the headless platform.</summary>
+  [Collection("Host commands")]
+  public class CommandsPagesTests
+  {
+    static Commands.CommandsPlugIn PlugIn => Commands.CommandsPlugIn.Instance;
+
+    static object Get(object model, string name) { return model.GetType().GetProperty(name).GetValue(model); }
+
+    [Fact]
+    public void RegisteredAnalysisAndTransformPanelsOpenForTheDocument()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        foreach (var type in new[] { typeof(Commands.UI.EdgeContinuity.EdgeContinuityPanel), typeof(Commands.UI.ZebraAnalysis.ZebraAnalysisPanel),
+                                     typeof(Commands.UI.DraftAngleAnalysis.DraftAngleAnalysisPanel), typeof(Commands.UI.SoftTransformPanel) })
+        {
+          var id = type.GUID;
+          Assert.True(Panels.IsPanelRegistered(id), type.Name);
+          Panels.OpenPanel(id);
+          try
+          {
+            Assert.True(Panels.IsPanelVisible(id), type.Name);
+            var panel = Panels.GetPanel(id, s.Doc.RuntimeSerialNumber);
+            Assert.IsType(type, panel);
+            Assert.NotNull(((Eto.Forms.Panel)panel).Content);
+          }
+          finally
+          {
+            Panels.ClosePanel(id);
+          }
+        }
+
+        // The zebra panel also opens in a dialog of its test command; the dialog closes at once here.
+        s.Run("ZebraTest");
+        Assert.Contains("Command ZebraTest: Cancel", s.Text);
+      }
+    }
+
+    [Fact]
+    public void TestPropertiesPagesShowOnlyWhenTurnedOnAndCountTheSelectedObjects()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var page = PlugIn.GetObjectPropertiesPages().Single(p => p.EnglishPageTitle == "TestObjectPropertiesPage");
+        var args = new ObjectPropertiesPageEventArgs(null, s.Doc);
+        Assert.False(page.ShouldDisplay(args));
+        s.Run("TestShowTestPropertiesPanels");
+        try
+        {
+          Assert.True(page.ShouldDisplay(args));
+          var control = (Eto.Forms.Control)page.PageControl;
+          s.Doc.Objects.FindId(s.Doc.Objects.AddPoint(new Point3d(0, 0, 0))).Select(true);
+          page.UpdatePage(new ObjectPropertiesPageEventArgs(null, s.Doc));
+          Assert.Equal("ObjectCount = 1", ((Eto.Forms.Label)Get(control, "Label")).Text);
+        }
+        finally
+        {
+          s.Run("TestShowTestPropertiesPanels");
+        }
+        Assert.False(page.ShouldDisplay(args));
+      }
+    }
+
+    [Fact]
+    public void LocationPageWritesTheEditedPlaceToTheDocumentsSunOnApply()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var page = PlugIn.GetDocumentPropertiesDialogPages(s.Doc).Single(p => p.GetType().Name == "EarthLocationOptionsDialogPage");
+        var panel = page.PageControl;
+        Assert.True(page.OnActivate(true));
+        var model = Get(panel, "ElViewModel");
+        model.GetType().GetProperty("Latitude").SetValue(model, 47.5);
+        model.GetType().GetProperty("Longitude").SetValue(model, 8.25);
+        // Not written before Apply.
+        Assert.NotEqual(47.5, s.Doc.RenderSettings.Sun.Latitude);
+        Assert.True(page.OnApply());
+        Assert.Equal(47.5, s.Doc.RenderSettings.Sun.Latitude);
+        Assert.Equal(8.25, s.Doc.RenderSettings.Sun.Longitude);
+      }
+    }
+
+    [Fact]
+    public void DocumentUserTextAndAdvancedPagesEditTheirValues()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var userText = PlugIn.GetDocumentPropertiesDialogPages(s.Doc).Single(p => p.EnglishPageTitle == "Document User Text");
+        var control = Assert.IsType<Commands.UI.UserStringsPanelControl>(userText.PageControl);
+        control.SetItem("Project", "Bridge");
+        Assert.True(userText.OnApply());
+        Assert.Equal("Bridge", s.Doc.Strings.GetValue("Project"));
+
+        var section = Rhino.PersistentSettings.RhinoAppSettings.AddChild("AdvancedPageProbe");
+        section.SetInteger("Count", 3);
+        try
+        {
+          var advanced = PlugIn.GetOptionsDialogPages().Single(p => p.EnglishPageTitle == "Advanced");
+          var model = ((Eto.Forms.Control)advanced.PageControl).DataContext;
+          Assert.True(advanced.OnActivate(true));
+          var setting = ((IEnumerable)Get(model, "Settings")).Cast<object>().Single(v => (string)Get(v, "Key") == "AdvancedPageProbe.Count");
+          setting.GetType().GetProperty("Value").SetValue(setting, "7");
+          Assert.Equal(7, section.GetInteger("Count"));
+        }
+        finally
+        {
+          Rhino.PersistentSettings.RhinoAppSettings.DeleteChild("AdvancedPageProbe");
+        }
+      }
+    }
+  }
+}

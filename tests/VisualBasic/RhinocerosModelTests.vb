@@ -1,0 +1,89 @@
+Imports Grasshopper.Kernel
+Imports Grasshopper.Rhinoceros
+Imports Grasshopper.Rhinoceros.Display
+Imports Grasshopper.Rhinoceros.Display.Params
+Imports Grasshopper.Rhinoceros.Drafting
+Imports Grasshopper.Rhinoceros.Drafting.Params
+Imports Grasshopper.Rhinoceros.Model
+Imports Grasshopper.Rhinoceros.Params
+Imports Rhino
+Imports Rhino.DocObjects
+Imports Rhino.Geometry
+
+''' <summary>
+''' The model content of part 005 that the other host tests leave out: linetypes and display
+''' modes, written into the host document from a solved param and read back from its objects.
+''' </summary>
+<Collection("Host document")>
+Public Class RhinocerosModelTests
+
+  ''' <summary>A fresh host document, made the active one (referenced data loads from it).</summary>
+  Private Shared Function NewHostDocument() As RhinoDoc
+    Dim doc As New RhinoDoc()
+    RhinoDoc.ActiveDoc = doc
+    Return doc
+  End Function
+
+  <Fact>
+  Public Sub LinetypeIsBakedIntoTheHostTableAndReadBackFromAnObjectUsingIt()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim linetypes As New Param_ModelLinetype()
+    linetypes.PersistentData.Append(CType(New ModelLinetype.Attributes() With {.Path = "Rail", .Segments = {2.0, -1.0}}, ModelLinetype))
+    Dim document As New GH_Document() With {.Enabled = True}
+    document.AddObject(linetypes, False)
+    document.NewSolution(False)
+
+    Dim ids As New List(Of Guid)
+    linetypes.BakeGeometry(host, host.CreateDefaultAttributes(), ids)
+    Dim rail As Linetype = host.Linetypes.FindName("Rail")
+    Assert.NotNull(rail)
+    Assert.Equal(rail.Id, ids.Single())
+    Dim length As Double, solid As Boolean
+    Assert.Equal(2, rail.SegmentCount)
+    Assert.True(rail.GetSegment(1, length, solid))
+    Assert.Equal(1.0, length)
+    Assert.False(solid)
+
+    ' An object drawn with the linetype gives it back with its pattern.
+    Dim id As Guid = host.Objects.AddLine(New Line(0, 0, 0, 4, 0, 0), New ObjectAttributes() With {.LinetypeSource = ObjectLinetypeSource.LinetypeFromObject, .LinetypeIndex = rail.Index})
+    Dim drafting As ObjectDrafting = New ModelObject(host.Objects.FindId(id)).Drafting
+    Assert.Equal(ObjectLinetypeSource.LinetypeFromObject, drafting.Linetype.Value.Source)
+    Assert.Equal("Rail", drafting.Linetype.Value.Linetype.Name.ToString())
+    Assert.Equal({2.0, -1.0}, drafting.Linetype.Value.Linetype.Segments)
+  End Sub
+
+  <Fact>
+  Public Sub DisplayModeOfABakedObjectIsFoundByNameOrAddedAsACopyOfShaded()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim modes As New Param_ModelDisplayMode()
+    modes.PersistentData.Append(CType("Shaded", ModelDisplayMode))
+    ' A mode by a name that no installed mode has.
+    modes.PersistentData.Append(CType(New ModelDisplayMode.Attributes() With {.Path = "Presentation " & Guid.NewGuid().ToString("N")}, ModelDisplayMode))
+    Dim document As New GH_Document() With {.Enabled = True}
+    document.AddObject(modes, False)
+    document.NewSolution(False)
+
+    Dim solved As ModelDisplayMode() = modes.VolatileData.AllData(True).Cast(Of ModelDisplayMode)().ToArray()
+    Dim modeIds As New List(Of Guid)
+    For Each mode As ModelDisplayMode In solved
+      Dim edit As ModelObject.Attributes = New ModelObject(host, host.CreateDefaultAttributes(), New Point(New Point3d(1, 2, 3))).ToAttributes()
+      edit.Display = New ObjectDisplay.Attributes() With {.Mode = mode}
+      Dim id As Guid
+      Assert.True(DirectCast(CType(edit, ModelObject), IGH_BakeAwareData).BakeGeometry(host, host.CreateDefaultAttributes(), id))
+      Dim attributes As ObjectAttributes = host.Objects.FindId(id).Attributes
+      modeIds.Add(attributes.GetDisplayModeOverride(Guid.Empty))
+      ' Read back, the object tells its display mode.
+      Assert.Equal(modeIds.Last(), CType(New ModelObject(host.Objects.FindId(id)).Display.Mode.Id, Guid))
+    Next
+
+    Assert.Equal(Rhino.Display.DisplayModeDescription.ShadedId, modeIds(0))
+    Dim added As Rhino.Display.DisplayModeDescription = Rhino.Display.DisplayModeDescription.GetDisplayMode(modeIds(1))
+    Try
+      Assert.Equal(solved(1).Path.ToString(), added.EnglishName)
+      Assert.Equal(Rhino.Display.DisplayModeDescription.GetDisplayMode(Rhino.Display.DisplayModeDescription.ShadedId).DisplayAttributes.ShadingEnabled, added.DisplayAttributes.ShadingEnabled)
+    Finally
+      Rhino.Display.DisplayModeDescription.DeleteDiplayMode(added.Id)
+    End Try
+  End Sub
+
+End Class
