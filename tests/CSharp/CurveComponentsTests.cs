@@ -33,6 +33,12 @@ namespace Tests
     const string MorphObjects = "{8C48182C-5909-4784-8FEE-0416DDB0191C}";
     const string ShrinkWrap = "{af684a85-eb3c-4d62-8931-cc2820855100}";
     const string Make2D = "{96E40F6B-BA46-4102-BF15-EBF90471F4A0}";
+    const string CurvePlane = "{B7C12ED1-B09A-4e15-996F-3FA9F3F16B1C}";
+    const string LinePlane = "{75D0442C-1AA3-47cf-BD94-457B42C16E9F}";
+    const string Clamp = "{116df248-630e-4045-8c81-58693d1ff3a4}";
+    const string Interpolate = "{2B2A4145-3DFF-41d4-A8DE-1EA9D29EEF33}";
+    const string Circle3Pt = "{47886835-E3FF-4516-A3ED-1B419F055464}";
+    const string TangentsEx = "{D6D68C93-D00F-4cd5-BA89-903C7F6BE64C}";
 
     static readonly LineCurve Line10 = new LineCurve(new Point3d(0, 0, 0), new Point3d(10, 0, 0));
     // BiArc is used directly: the library must be loaded by the component server first.
@@ -359,6 +365,311 @@ namespace Tests
       Assert.All(Values(c, 2).Take(8), d => Assert.Equal("Crease", d));
       Assert.Empty(Values(c, 3));
       Assert.Contains("not supported for hidden line drawings", Messages(c, GH_RuntimeMessageLevel.Warning));
+    }
+
+    [Fact]
+    public void TheLibraryIsListedAndItsComponentsFillTheirRibbonTabs()
+    {
+      var library = Grasshopper.Instances.ComponentServer.FindAssemblyByObject(new Guid(CircleCNR));
+      Assert.Equal("CurveComponents.gha", System.IO.Path.GetFileName(library.Location));
+      Assert.Equal("Curve Components", library.Name);
+      var proxies = Grasshopper.Instances.ComponentServer.FindObjects(library.Id);
+      Assert.Contains(proxies, p => p.Guid == new Guid(MorphObjects) && p.Desc.Category == "Transform");
+      // The transform library's info (part 040) is built into the same file, whose library is the curve one; its icon comes from its own resources.
+      var transform = (GH_AssemblyInfo)Activator.CreateInstance(library.Assembly.GetType("CurveComponentsInfo"));
+      Assert.Equal("Transform Components", transform.Name);
+      Assert.Equal(new Size(24, 24), transform.Icon.Size);
+      // The editor's ribbon shows the library's visible components under their tab and panel; hidden ones stay out.
+      using (var ribbon = new Grasshopper.GUI.Ribbon.GH_Ribbon())
+      {
+        ribbon.PopulateRibbon();
+        Guid[] Items(string tab, string panel) => ribbon.Tabs.Single(t => t.NameFull == tab).Panels.Single(p => p.Name == panel).AllItems.Select(i => i.Proxy.Guid).ToArray();
+        Assert.Contains(new Guid(MorphObjects), Items("Transform", "Morph"));
+        Assert.DoesNotContain(new Guid(CageMorph), Items("Transform", "Morph"));
+        Assert.Contains(new Guid(Discontinuity), Items("Curve", "Analysis"));
+        Assert.Contains(new Guid(Clamp), Items("Maths", "Util"));
+      }
+    }
+
+    [Fact]
+    public void IntersectionsFindWhereCurvesAndLinesCrossAPlane()
+    {
+      // A circle crossing the plane at its seam gives that point once.
+      var circle = new ArcCurve(new Circle(Plane.WorldXY, 2));
+      var c = Solve(CurvePlane, circle, Plane.WorldZX);
+      var points = Values(c, 0).Cast<Point3d>().OrderBy(p => p.X).ToArray();
+      Assert.Equal(2, points.Length);
+      Assert.Equal(0.0, points[0].DistanceTo(new Point3d(-2, 0, 0)), 6);
+      Assert.Equal(0.0, points[1].DistanceTo(new Point3d(2, 0, 0)), 6);
+      Assert.Equal(2, Values(c, 1).Count);
+      // A curve that misses the plane gives nothing.
+      Assert.Empty(Values(Solve(CurvePlane, Line10, new Plane(new Point3d(0, 0, 5), Vector3d.ZAxis)), 0));
+
+      // The line is taken as infinite; its parameter and the plane's uv come out too.
+      var raised = Plane.WorldXY;
+      raised.Origin = new Point3d(0, 0, 3);
+      var l = Solve(LinePlane, new Line(new Point3d(1, 2, 0), new Point3d(1, 2, 1)), raised);
+      Assert.Equal(new Point3d(1, 2, 3), Values(l, 0).Single());
+      Assert.Equal(3.0, (double)Values(l, 1).Single(), 9);
+      Assert.Equal(new Point3d(1, 2, 0), Values(l, 2).Single());
+      // A line parallel to the plane has no crossing.
+      Assert.Empty(Values(Solve(LinePlane, new Line(new Point3d(0, 0, 0), new Point3d(1, 0, 0)), Plane.WorldXY), 0));
+    }
+
+    [Fact]
+    public void ClampRestrictsNumbersPointsAndTextAndRefusesOtherItems()
+    {
+      var domain = new Interval(0, 2.5);
+      Assert.Equal(2.5, Values(Solve(Clamp, 7.0, domain), 0).Single());
+      Assert.Equal(2, Values(Solve(Clamp, 7, domain), 0).Single());
+      Assert.Equal(new Point3d(0, 1, 2.5), Values(Solve(Clamp, new Point3d(-1, 1, 9), domain), 0).Single());
+      Assert.Equal(2.5, Values(Solve(Clamp, "12", domain), 0).Single());
+      // Text that is no number, and items of no numeric kind, are errors.
+      var text = Solve(Clamp, "twelve", domain);
+      Assert.Empty(Values(text, 0));
+      Assert.Contains("Could not cast the text value to a number", Messages(text, GH_RuntimeMessageLevel.Error));
+      var boolean = Solve(Clamp, true, domain);
+      Assert.Empty(Values(boolean, 0));
+      Assert.Contains("Operation can not be performed on this item", Messages(boolean, GH_RuntimeMessageLevel.Error));
+    }
+
+    [Fact]
+    public void CacheIsExportedToAGhcacheFileAndImportedBack()
+    {
+      EtoPlatform.Start();
+      var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "cache-" + Guid.NewGuid().ToString("N") + ".ghcache");
+      var document = new GH_Document();
+      var cache = Place(Cache, document);
+      Set(cache, 0, "a");
+      Set(cache, 1, 1.5, 2.5);
+      document.NewSolution(false);
+      // The file dialogs are owned by the editor's window.
+      bool ownEditor = OpenEditor();
+      EventHandler<Eto.Headless.ShowingEventArgs> pick = (sender, e) =>
+      {
+        if (e.Widget is Eto.Forms.FileDialog) { e.Handler.Set("FileName", file); e.Result = Eto.Forms.DialogResult.Ok; }
+      };
+      Eto.Headless.HeadlessPlatform.Showing += pick;
+      try
+      {
+        void Click(string text)
+        {
+          var menu = new System.Windows.Forms.ContextMenuStrip();
+          cache.AppendMenuItems(menu);
+          menu.Items.OfType<System.Windows.Forms.ToolStripMenuItem>().Single(m => m.Text == text).PerformClick();
+        }
+        Click("Export...");
+        Assert.True(System.IO.File.Exists(file));
+        // Another key is stored after the export; clearing drops both, importing brings back what was written.
+        Set(cache, 0, "b");
+        document.NewSolution(false);
+        Click("Clear Cache");
+        Click("Import...");
+        // The import solves again, which stores the input's key "b" anew beside the imported "a".
+        Assert.Equal(new object[] { "a", "b" }, Values(cache, 0).ToArray());
+        var access = Place(CacheAccess, document);
+        access.Params.Input[0].AddSource(cache.Params.Output[1]);
+        Set(access, 1, "a");
+        document.NewSolution(false);
+        Assert.Equal(new object[] { 1.5, 2.5 }, Values(access, 0).ToArray());
+      }
+      finally
+      {
+        Eto.Headless.HeadlessPlatform.Showing -= pick;
+        if (ownEditor) CloseEditor();
+        System.IO.File.Delete(file);
+      }
+    }
+
+    [Fact]
+    public void DimensionsBakeAsHostAnnotationsOrAsTheirLinesAndTexts()
+    {
+      using (var doc = Rhino.RhinoDoc.CreateHeadless(null))
+      {
+        // A linear dimension measures the points along its reference line, and bakes as the host's own dimension.
+        var linear = new DimensionComponents.LinearDimension(new Point3d(0, 0, 0), new Point3d(4, 3, 0), new Line(new Point3d(0, -1, 0), new Point3d(1, -1, 0)), "{0:0.##} ({1:0.##})", 0.5);
+        Assert.True(linear.BakeGeometry(doc, null, out Guid id));
+        var native = (Rhino.Geometry.LinearDimension)doc.Objects.FindId(id).Geometry;
+        Assert.Equal(4.0, native.NumericValue, 9);
+        Assert.Equal("4 (5)", native.TextFormula);
+
+        // A serial dimension has no host counterpart: it bakes as its ticks, baseline and labels, each measured from the first point.
+        var before = doc.Objects.Count();
+        var serial = new DimensionComponents.SerialDimension(new Line(new Point3d(0, 0, 0), new Point3d(1, 0, 0)), new[] { new Point3d(0, 1, 0), new Point3d(5, 1, 0), new Point3d(3, 1, 0) }, "{0}", 1);
+        Assert.True(serial.BakeGeometry(doc, null, out id));
+        var added = doc.Objects.Skip(before).Select(o => o.Geometry).ToList();
+        Assert.Equal(4, added.OfType<LineCurve>().Count());
+        Assert.Equal(new[] { "0", "3", "5" }, added.OfType<TextEntity>().Select(t => t.PlainText).OrderBy(t => t).ToArray());
+        // Nothing to measure gives nothing to bake.
+        Assert.False(new DimensionComponents.SerialDimension(new Line(new Point3d(0, 0, 0), new Point3d(1, 0, 0)), new Point3d[0], "{0}", 1).BakeGeometry(doc, null, out _));
+      }
+    }
+
+    [Fact]
+    public void ColourSpacesConvertToAndFromRgb()
+    {
+      var red = Color.FromArgb(255, 0, 0);
+      var lab = new CurveComponents.Colours.LabColour(red);
+      Assert.InRange(lab.L, 53.0, 53.5);
+      Assert.InRange(lab.A, 79.5, 80.5);
+      Assert.InRange(lab.B, 66.5, 67.5);
+      var hsv = new CurveComponents.Colours.HsvColour(red);
+      Assert.Equal(new[] { 0.0, 1.0, 1.0 }, new[] { hsv.H, hsv.S, hsv.V });
+      var cmyk = new CurveComponents.Colours.CmykColour(red);
+      Assert.Equal(new[] { 0.0, 1.0, 1.0, 0.0 }, new[] { cmyk.C, cmyk.M, cmyk.Y, cmyk.K });
+      // Every space gives the colour back (channels are truncated to whole values, so within one).
+      var olive = Color.FromArgb(128, 120, 140, 30);
+      foreach (var colour in new CurveComponents.Colours.IColour[] { new CurveComponents.Colours.LabColour(olive), new CurveComponents.Colours.LchColour(olive), new CurveComponents.Colours.XyzColour(olive), new CurveComponents.Colours.HsvColour(olive), new CurveComponents.Colours.CmykColour(olive), new CurveComponents.Colours.LabColour(olive).ToLchColour().ToXyzColour().ToLabColour() })
+      {
+        var back = colour.ToGdiColor();
+        Assert.Equal(128, back.A);
+        Assert.InRange(Math.Abs(back.R - 120) + Math.Abs(back.G - 140) + Math.Abs(back.B - 30), 0, 2);
+      }
+    }
+
+    /// <summary>Opens the editor window (not shown) unless one is open; true when this opened it.</summary>
+    static bool OpenEditor()
+    {
+      if (Grasshopper.Instances.IsDocumentEditor) return false;
+      Grasshopper.Instances.SetDocumentEditor(new Grasshopper.GUI.GH_DocumentEditor());
+      return Grasshopper.Instances.DocumentEditor.Handle != IntPtr.Zero;
+    }
+
+    /// <summary>Closes the editor that OpenEditor opened; no canvas is left behind.</summary>
+    static void CloseEditor()
+    {
+      Grasshopper.Instances.RunHeadless();
+      Assert.Null(Grasshopper.Instances.ActiveCanvas);
+    }
+
+    [Fact]
+    public void ImageGalleryShowsTheImagesLinkedInItsEditor()
+    {
+      var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "gallery-" + Guid.NewGuid().ToString("N") + ".png");
+      using (var picture = new Bitmap(30, 20)) picture.Save(file, System.Drawing.Imaging.ImageFormat.Png);
+      var document = new GH_Document { Enabled = true };
+      var gallery = (CurveComponents.ImageGallery)Grasshopper.Instances.ComponentServer.EmitObject(new Guid("{54AB3F01-A769-4742-A7BF-CEC48A1ACB6F}"));
+      document.AddObject(gallery, false);
+      bool ownEditor = OpenEditor();
+      string link = null;
+      // The user writes a link in the editor, uses only remote images, sets the delay and accepts.
+      void Answer(object sender, EventArgs e)
+      {
+        foreach (var editor in System.Windows.Forms.Application.OpenForms.OfType<CurveComponents.ImageGalleryEditor>().Where(f => f.Visible).ToList())
+        {
+          Descendants(editor).OfType<System.Windows.Forms.TextBox>().Single(b => b.Multiline).Lines = new[] { link };
+          Descendants(editor).OfType<System.Windows.Forms.CheckBox>().Single(b => b.Text == "Local images").Checked = false;
+          Descendants(editor).OfType<System.Windows.Forms.CheckBox>().Single(b => b.Text == "Remote images").Checked = true;
+          Descendants(editor).OfType<System.Windows.Forms.NumericUpDown>().Single().Value = 5;
+          Descendants(editor).OfType<System.Windows.Forms.Button>().Single(b => b.Text == "OK").PerformClick();
+        }
+      }
+      Bitmap Shown(Bitmap before)
+      {
+        using (var timer = new System.Windows.Forms.Timer { Interval = 50 })
+        {
+          timer.Tick += Answer;
+          timer.Start();
+          gallery.ShowEditor();
+        }
+        // The image is read on a worker and handed to the editor's thread.
+        var until = DateTime.Now.AddSeconds(10);
+        while (gallery.Image == before && DateTime.Now < until) { System.Windows.Forms.Application.DoEvents(); System.Threading.Thread.Sleep(10); }
+        return gallery.Image;
+      }
+      try
+      {
+        link = new Uri(file).AbsoluteUri;
+        var shown = Shown(null);
+        Assert.Equal(new Size(30, 20), shown.Size);
+        Assert.Equal(5, gallery.CycleDelay);
+        Assert.False(gallery.UseLocalImages);
+        // A link that cannot be read shows its error as the picture.
+        link = new Uri(file + ".missing").AbsoluteUri;
+        Assert.NotEqual(new Size(30, 20), Shown(shown).Size);
+      }
+      finally
+      {
+        gallery.StopTimer();
+        document.RemoveObject(gallery, false);
+        if (ownEditor) CloseEditor();
+        System.IO.File.Delete(file);
+      }
+    }
+
+    [Fact]
+    public void InterpolateRunsThroughItsPointsAndKeepsDegreeAndSpacingInRange()
+    {
+      var points = new object[] { new Point3d(0, 0, 0), new Point3d(2, 1, 0), new Point3d(4, 0, 0), new Point3d(6, 1, 0) };
+      var c = Solve(Interpolate, (object)points);
+      var curve = (Curve)Values(c, 0).Single();
+      Assert.Equal(3, curve.Degree);
+      foreach (Point3d p in points) Assert.True(curve.ClosestPoint(p, out double t) && curve.PointAt(t).DistanceTo(p) < 1e-6);
+      Assert.Equal(curve.GetLength(), (double)Values(c, 1).Single(), 9);
+      // A degree or spacing out of range is clamped, with warnings; an even periodic degree gets a remark.
+      var clamped = Solve(Interpolate, points, 0, true, 7);
+      Assert.Equal(1, ((Curve)Values(clamped, 0).Single()).Degree);
+      Assert.Equal("Curve degree must be higher than zero|Valid knot spacing values are 0, 1 and 2", Messages(clamped, GH_RuntimeMessageLevel.Warning));
+      Assert.True(((Curve)Values(clamped, 0).Single()).IsClosed);
+      Assert.Contains("non-periodic closed curve", Messages(Solve(Interpolate, points, 2, true), GH_RuntimeMessageLevel.Remark));
+      // One point makes no curve.
+      var single = Solve(Interpolate, new object[] { new Point3d(1, 1, 1) });
+      Assert.Empty(Values(single, 0));
+      Assert.Equal("Insufficient interpolation points for a curve", Messages(single, GH_RuntimeMessageLevel.Error));
+    }
+
+    [Fact]
+    public void PrimitivesRefuseCollinearPointsAndNestedCircles()
+    {
+      var c = Solve(Circle3Pt, new Point3d(2, 0, 0), new Point3d(0, 2, 0), new Point3d(-2, 0, 0));
+      Assert.Equal(2.0, (double)Values(c, 2).Single(), 9);
+      var collinear = Solve(Circle3Pt, new Point3d(0, 0, 0), new Point3d(1, 0, 0), new Point3d(2, 0, 0));
+      Assert.Empty(Values(collinear, 0));
+      Assert.Equal("Points should not be co-linear", Messages(collinear, GH_RuntimeMessageLevel.Error));
+
+      // Two equal circles side by side: the exterior tangents run along their tops and bottoms.
+      var t = Solve(TangentsEx, new Circle(Plane.WorldXY, 1), new Circle(new Point3d(5, 0, 0), 1));
+      var lines = new[] { (Line)Values(t, 0).Single(), (Line)Values(t, 1).Single() }.OrderBy(l => l.From.Y).ToArray();
+      Assert.Equal(0.0, lines[0].From.DistanceTo(new Point3d(0, -1, 0)), 9);
+      Assert.Equal(0.0, lines[1].To.DistanceTo(new Point3d(5, 1, 0)), 9);
+      var nested = Solve(TangentsEx, new Circle(Plane.WorldXY, 1), new Circle(new Point3d(0.5, 0, 0), 3));
+      Assert.Empty(Values(nested, 0));
+      Assert.Equal("Circle B contains circle A, no external tangents are possible", Messages(nested, GH_RuntimeMessageLevel.Warning));
+      var tilted = Solve(TangentsEx, new Circle(Plane.WorldXY, 1), new Circle(new Point3d(5, 0, 2), 1));
+      Assert.Equal("Input circles must be co-planar", Messages(tilted, GH_RuntimeMessageLevel.Error));
+    }
+
+    [Fact]
+    public void ASavedDocumentOfCurveComponentsOpensAndSolvesAgain()
+    {
+      // Interpolate (degree 1) feeds Discontinuity and a Point On Curve set to a quarter of the way.
+      var document = new GH_Document();
+      var interpolate = Place(Interpolate, document);
+      Set(interpolate, 0, new Point3d(0, 0, 0), new Point3d(2, 0, 0), new Point3d(2, 2, 0));
+      Set(interpolate, 1, 1);
+      var corners = Place(Discontinuity, document);
+      corners.Params.Input[0].AddSource(interpolate.Params.Output[0]);
+      Set(corners, 1, 1);
+      var pointAt = (IGH_Param)Grasshopper.Instances.ComponentServer.EmitObject(new Guid(CurvePointAt));
+      document.AddObject(pointAt, false);
+      pointAt.AddSource(interpolate.Params.Output[0]);
+      ((IGH_StateAwareObject)pointAt).LoadState("0.25");
+
+      var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "curves-" + Guid.NewGuid().ToString("N") + ".gh");
+      try
+      {
+        Assert.True(new GH_DocumentIO(document).Save(file));
+        var reader = new GH_DocumentIO();
+        Assert.True(reader.Open(file));
+        var opened = reader.Document;
+        opened.Enabled = true;
+        opened.NewSolution(false);
+        var openedCorners = (IGH_Component)opened.FindObject(corners.InstanceGuid, true);
+        Assert.Equal(new object[] { new Point3d(0, 0, 0), new Point3d(2, 0, 0), new Point3d(2, 2, 0) }, Values(openedCorners, 0).ToArray());
+        var openedPointAt = (IGH_Param)opened.FindObject(pointAt.InstanceGuid, true);
+        Assert.Equal(0.0, ((Point3d)openedPointAt.VolatileData.AllData(true).Single().ScriptVariable()).DistanceTo(new Point3d(1, 0, 0)), 6);
+      }
+      finally { System.IO.File.Delete(file); }
     }
   }
 }

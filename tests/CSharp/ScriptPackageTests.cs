@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Linq;
 using Microsoft.CodeAnalysis;
 using Microsoft.CodeAnalysis.CSharp;
 using NuGet.Packaging;
@@ -56,6 +57,27 @@ namespace Tests
       code.Run(context);
 
       Assert.Equal("Hello script", context.Outputs.Get("c"));
+    }
+
+    [Fact]
+    public void PackageNoSourceHoldsFailsTheRestore()
+    {
+      var paths = NuGetEnvirons.User.SearchPaths.ToArray();
+      bool online = NuGetEnvirons.User.UseOnlineRepository;
+      try
+      {
+        NuGetEnvirons.User.UseOnlineRepository = false;
+        NuGetEnvirons.User.SetSearchPaths(new[] { MakePackageSource() });
+
+        var code = RhinoCode.CreateCode("// #! csharp\n#r \"nuget: NoSuchPackage, 1.0.0\"\nc = 1;\n");
+
+        Assert.False(RhinoCode.TryRestorePackages(code));
+      }
+      finally
+      {
+        NuGetEnvirons.User.UseOnlineRepository = online;
+        NuGetEnvirons.User.SetSearchPaths(paths);
+      }
     }
   }
 }

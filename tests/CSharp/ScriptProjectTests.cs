@@ -148,5 +148,30 @@ namespace Tests
       Assert.Empty(component.RuntimeMessages(GH_RuntimeMessageLevel.Error));
       Assert.Equal(42.0, Convert.ToDouble(component.Params.Output[0].VolatileData.AllData(true).Single().ScriptVariable()));
     }
+      [Fact]
+    public void LegacyCompilerProjectIsReadAndNotWritten()
+    {
+      new Host.CommandRegistry().LoadAssembly(typeof(Rhino3DPlugIn).Assembly, TextWriter.Null);
+      var dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-project-" + Guid.NewGuid().ToString("N"))).FullName;
+      File.WriteAllText(Path.Combine(dir, "Hello.py"), "print('hello')\n");
+      var file = Path.Combine(dir, "Old.rhc");
+      File.WriteAllText(file, "<RhinoScriptCompilerProject><Plugin><PluginName>Old</PluginName><SemanticVersion>1.2.3-beta+4</SemanticVersion>"
+        + "<MinimumRhinoVersion>7.0</MinimumRhinoVersion></Plugin><Commands><Command><Path>Hello.py</Path><Name>SayHello</Name><Type>Hidden</Type></Command>"
+        + "</Commands></RhinoScriptCompilerProject>");
+
+      var project = Assert.IsType<Rhino3DProject>(RhinoCode.ProjectServers.CreateProject(new Uri(file)));
+
+      Assert.Equal("Old", project.Identity.Name);
+      Assert.Equal(new Rhino.Runtime.Code.Projects.ProjectVersion(1, 2, 3, "beta", 4), project.Identity.Version);
+      Assert.True(Rhino3DProject.IsLegacyHost(project.Settings.PackageBuild.Host));
+      var command = Assert.Single(project.GetCommands());
+      Assert.Equal("SayHello", command.CommandName);
+      Assert.Equal(Rhino3DCommandKind.Hidden, command.Kind);
+      Assert.Equal(Path.Combine(dir, "Hello.py"), command.Uri.LocalPath);
+      // The older compiler's scripts predate Python 3.
+      Assert.True(Rhino.Runtime.Code.Languages.LanguageSpec.Python2.Matches(command.LanguageSpec));
+      // The older format is only read: the project is saved as a new project file.
+      Assert.Throws<Rhino.Runtime.Code.Projects.ProjectReadOnlyStorageException>(() => project.Store());
+    }
   }
 }

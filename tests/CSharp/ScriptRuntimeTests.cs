@@ -103,6 +103,35 @@ namespace Tests
     }
 
     [Fact]
+    public void VisualBasicCompileAndRuntimeErrorsNameTheirLines()
+    {
+      var broken = RhinoCode.CreateCode("#! visualbasic\nDim x As Integer = 1\nDim y As Integer = x +\n");
+      var compile = Assert.Throws<CompileException>(() => broken.Build(new BuildContext()));
+      Assert.Equal(3, compile.Diagnosis.First().Reference.Position.LineNumber);
+
+      var failing = RhinoCode.CreateCode("#! visualbasic\nDim x As Integer = 0\nDim y As Integer = 10 \\ x\n");
+      var run = Assert.Throws<ExecuteException>(() => Run(failing));
+      Assert.IsType<DivideByZeroException>(run.InnerException);
+      Assert.Equal(3, run.Trace.Reference.Position.LineNumber);
+    }
+
+    [Fact]
+    public void HeaderNamingNoRegisteredLanguageIsRefused()
+    {
+      Assert.Throws<Rhino.Runtime.Code.Languages.LanguageMissingException>(() => RhinoCode.CreateCode("#! fortran\nx = 1\n"));
+    }
+
+    [Fact]
+    public void PlatformsFindAnAssemblyByItsBareName()
+    {
+      Assert.True(RhinoCode.Platforms.TryGetAssemblyPath("Rhino.Runtime.Code", out string path));
+      Assert.Equal("Rhino.Runtime.Code.dll", Path.GetFileName(path));
+      Assert.True(File.Exists(path));
+      // A native library nothing ships (the editor's SVG renderer here) is not found.
+      Assert.False(RhinoCode.Platforms.TryGetAssemblyPath("resvg_rhino.dll", out _));
+    }
+
+    [Fact]
     public void Python3ScriptRunsWithInputsAndOutputs()
     {
       var code = RhinoCode.CreateCode("#! python 3\nimport math\nc = math.gcd(a, b)\n");

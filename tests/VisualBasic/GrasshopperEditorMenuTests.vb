@@ -14,26 +14,26 @@ Imports Grasshopper.Kernel.Types
 ''' </summary>
 Public Class GrasshopperEditorMenuTests
 
-  Private Shared Function Editor() As GH_DocumentEditor
+  Friend Shared Function Editor() As GH_DocumentEditor
     Assert.True(GrasshopperPluginTests.Registry.RunLine("-Grasshopper Window Show"))
     Return Grasshopper.Instances.DocumentEditor
   End Function
 
-  Private Shared ReadOnly Property Canvas As GH_Canvas
+  Friend Shared ReadOnly Property Canvas As GH_Canvas
     Get
       Return Grasshopper.Instances.ActiveCanvas
     End Get
   End Property
 
   ''' <summary>Clicks the menu item of that name, as the user does.</summary>
-  Private Shared Sub Click(ByVal editor As GH_DocumentEditor, ByVal name As String)
+  Friend Shared Sub Click(ByVal editor As GH_DocumentEditor, ByVal name As String)
     Dim menu As MenuStrip = editor.Controls.OfType(Of MenuStrip)().Single()
     Dim item As ToolStripItem = MenuItems(menu.Items).Single(Function(i) i.Name = name)
     item.PerformClick()
     Application.DoEvents()
   End Sub
 
-  Private Shared Function MenuItems(ByVal items As ToolStripItemCollection) As IEnumerable(Of ToolStripItem)
+  Friend Shared Function MenuItems(ByVal items As ToolStripItemCollection) As IEnumerable(Of ToolStripItem)
     Dim all As New List(Of ToolStripItem)
     For Each item As ToolStripItem In items
       all.Add(item)
@@ -43,7 +43,7 @@ Public Class GrasshopperEditorMenuTests
   End Function
 
   ''' <summary>When a window with that title shows, answer it (fill it in and close it).</summary>
-  Private Shared Sub WhenShown(ByVal title As String, ByVal answer As Action(Of Form))
+  Friend Shared Sub WhenShown(ByVal title As String, ByVal answer As Action(Of Form))
     Dim timer As New Timer With {.Interval = 50}
     AddHandler timer.Tick,
       Sub()
@@ -55,7 +55,7 @@ Public Class GrasshopperEditorMenuTests
       End Sub
     timer.Start()
   End Sub
-  Private Shared Function ControlOf(Of T As Control)(ByVal parent As Control, ByVal predicate As Func(Of T, Boolean)) As T
+  Friend Shared Function ControlOf(Of T As Control)(ByVal parent As Control, ByVal predicate As Func(Of T, Boolean)) As T
     For Each child As Control In parent.Controls
       If TypeOf child Is T AndAlso predicate(DirectCast(child, T)) Then Return DirectCast(child, T)
       Dim inner As T = ControlOf(Of T)(child, predicate)
@@ -65,7 +65,7 @@ Public Class GrasshopperEditorMenuTests
   End Function
 
   ''' <summary>A new document in the editor (File, New) holding numbers a -> b -> c.</summary>
-  Private Shared Function NewChain(ByVal editor As GH_DocumentEditor) As IGH_Param()
+  Friend Shared Function NewChain(ByVal editor As GH_DocumentEditor) As IGH_Param()
     Click(editor, "mnuNewDocument")
     Dim doc As GH_Document = Canvas.Document
     Assert.NotNull(doc)
@@ -84,12 +84,12 @@ Public Class GrasshopperEditorMenuTests
     doc.NewSolution(True)
     Return params.ToArray()
   End Function
-  Private Shared Sub SelectOnly(ByVal doc As GH_Document, ByVal ParamArray objects As IGH_DocumentObject())
+  Friend Shared Sub SelectOnly(ByVal doc As GH_Document, ByVal ParamArray objects As IGH_DocumentObject())
     For Each obj As IGH_DocumentObject In doc.Objects
       obj.Attributes.Selected = objects.Contains(obj)
     Next
   End Sub
-  Private Shared Function Selected(ByVal doc As GH_Document) As String
+  Friend Shared Function Selected(ByVal doc As GH_Document) As String
     Return String.Join(",", doc.SelectedObjects().Select(Function(o) o.NickName))
   End Function
 
@@ -143,6 +143,8 @@ Public Class GrasshopperEditorMenuTests
     Assert.Equal("numc", Selected(doc))
     Click(ed, "mnuShiftUpstream")
     Assert.Equal("numb", Selected(doc))
+    Click(ed, "mnuGrowDownstream")
+    Assert.Equal("numb,numc", Selected(doc))
   End Sub
 
   <Fact>
@@ -175,6 +177,8 @@ Public Class GrasshopperEditorMenuTests
     Assert.Same(p(0), doc.Objects.First())
     Click(ed, "mnuMoveForwards")
     Assert.Same(p(0), doc.Objects(1))
+    Click(ed, "mnuMoveBackwards")
+    Assert.Same(p(0), doc.Objects(0))
 
     SelectOnly(doc, p(0), p(1))
     Click(ed, "mnuGroupSelection")
@@ -294,7 +298,7 @@ Public Class GrasshopperEditorMenuTests
     End Try
   End Sub
   ''' <summary>Presses and releases the left button on the canvas at a control point.</summary>
-  Private Shared Sub ClickCanvas(ByVal canvas As GH_Canvas, ByVal at As PointF)
+  Friend Shared Sub ClickCanvas(ByVal canvas As GH_Canvas, ByVal at As PointF)
     Dim args As New MouseEventArgs(MouseButtons.Left, 1, CInt(at.X), CInt(at.Y), 0)
     Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
     GetType(Control).GetMethod("OnMouseDown", flags).Invoke(canvas, {args})
@@ -397,7 +401,7 @@ Public Class GrasshopperEditorMenuTests
   End Sub
 
   ''' <summary>Answers the file dialog of that title with the path and its OK (Save/Open) button.</summary>
-  Private Shared Sub AnswerFileDialog(ByVal title As String, ByVal file As String)
+  Friend Shared Sub AnswerFileDialog(ByVal title As String, ByVal file As String)
     WhenShown(title,
       Sub(dlg)
         ControlOf(Of ComboBox)(dlg, Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = file

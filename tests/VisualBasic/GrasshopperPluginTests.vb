@@ -29,7 +29,10 @@ Public Class GrasshopperPluginTests
       Assert.True(editor.Visible)
       Assert.Same(editor, Grasshopper.Instances.ActiveCanvas.FindForm())
       Dim ribbon As Grasshopper.GUI.Ribbon.GH_Ribbon = editor.Controls.OfType(Of Grasshopper.GUI.Ribbon.GH_Ribbon)().Single()
-      Assert.NotEmpty(ribbon.Tabs)
+      ' A tab for each category of the objects the loaded libraries show.
+      Dim categories As IEnumerable(Of String) = Grasshopper.Instances.ComponentServer.ObjectProxies.Where(Function(p) p.Exposure <> GH_Exposure.hidden).Select(Function(p) p.Desc.Category).Distinct()
+      Assert.NotEmpty(categories)
+      Assert.Empty(categories.Except(ribbon.Tabs.Select(Function(t) t.NameFull)))
       Dim menu As Windows.Forms.MenuStrip = editor.Controls.OfType(Of Windows.Forms.MenuStrip)().Single()
       Dim names As String() = menu.Items.Cast(Of Windows.Forms.ToolStripItem)().Select(Function(item) item.Text).ToArray()
       Assert.Equal(New String() {"File", "Edit", "View", "Display", "Solution", "Help"}, names.Take(6).ToArray())

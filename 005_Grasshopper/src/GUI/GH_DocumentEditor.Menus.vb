@@ -210,7 +210,7 @@ Namespace Grasshopper.GUI
       If String.IsNullOrEmpty(folder) Then Return Nothing
       IO.Directory.CreateDirectory(folder)
       Try
-        Process.Start(New ProcessStartInfo(folder) With {.UseShellExecute = True})
+        Folders.ShowFolderInExplorer(folder)
       Catch ex As Exception
         Rhino.RhinoApp.WriteLine("Folder: {0}", folder)
       End Try
@@ -740,6 +740,17 @@ Namespace Grasshopper.GUI
         item.Enabled = isDoc
       Next
       mnuDisableSolver.Checked = Not GH_Document.EnableSolutions
+      ' One item per saved state (tagged by its index) in the restore and delete menus.
+      mnuRestoreState.DropDownItems.Clear()
+      mnuDeleteState.DropDownItems.Clear()
+      If isDoc Then
+        For i As Integer = 0 To Canvas.Document.StateServer.Count - 1
+          mnuRestoreState.DropDownItems.Add(New ToolStripMenuItem(Canvas.Document.StateServer(i).Name, Nothing, AddressOf RestoreStateItemClicked) With {.Tag = i})
+          mnuDeleteState.DropDownItems.Add(New ToolStripMenuItem(Canvas.Document.StateServer(i).Name, Nothing, AddressOf DeleteStateItemClicked) With {.Tag = i})
+        Next
+      End If
+      mnuRestoreState.Enabled = mnuRestoreState.DropDownItems.Count > 0
+      mnuDeleteState.Enabled = mnuDeleteState.DropDownItems.Count > 0
     End Sub
     Private Sub mnuRecompute_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuRecompute.Click
       If Canvas.IsDocument Then Canvas.Document.NewSolution(True)
@@ -757,9 +768,7 @@ Namespace Grasshopper.GUI
     End Sub
     Private Sub mnuSaveState_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuSaveState.Click
       If Not Canvas.IsDocument Then Return
-      Dim dlg As New GH_CreateStateDialog
-      dlg.AddAllDocumentObjects(Canvas.Document)
-      If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
+      ' The state server asks for the name and the objects itself.
       Canvas.Document.StateServer.NewStateFromDocument()
     End Sub
     ''' <summary>

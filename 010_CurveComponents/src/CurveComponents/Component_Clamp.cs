@@ -116,9 +116,9 @@ namespace CurveComponents
                     break;
                 case GH_QuickCastType.text:
                     {
-                        var textValue = new GH_Number();
-                        // Text is converted to a number before clamping. If conversion fails, the
-                        // error branch is meant to report it.
+                        GH_Number textValue = null;
+                        // Text is converted to a number before clamping. If conversion fails,
+                        // textValue stays null and the error branch reports it.
                         GH_Convert.ToGHNumber(input.QC_Text(), GH_Conversion.Both, ref textValue);
                         if (textValue != null)
                         {

@@ -37,8 +37,8 @@ namespace Rhino
 
     /// <summary>A new empty document that is not shown; the template is not read.</summary>
     public static RhinoDoc CreateHeadless(string file3dmTemplatePath) { return new RhinoDoc(true); }
-    /// <summary>Reading model files is not modelled here (plain failure: null).</summary>
-    public static RhinoDoc OpenHeadless(string file3dmPath) { return null; }
+    /// <summary>A new headless document holding the model file's layers and objects; null when it is no model file.</summary>
+    public static RhinoDoc OpenHeadless(string file3dmPath) { return OpenHeadless(file3dmPath, null); }
     /// <summary>A new headless document holding what the file import reads with the options; null when nothing reads the file.</summary>
     public static RhinoDoc OpenHeadless(string filePath, Collections.ArchivableDictionary options)
     {
@@ -138,10 +138,25 @@ namespace Rhino
     }
     /// <summary>Adds what the file holds to the document, read with the default options.</summary>
     public bool Import(string filePath) { return Import(filePath, null); }
-    /// <summary>Adds what the file holds to the document, read with the import's options: STL through the stand-in's own reader.</summary>
+    /// <summary>Adds what the file holds to the document, read with the import's options: STL through the stand-in's own reader,
+    /// a model file's layers (by name) and objects through the stand-in's model-file reader.</summary>
     public bool Import(string filePath, Collections.ArchivableDictionary options)
     {
       var extension = System.IO.Path.GetExtension(filePath ?? string.Empty);
+      if (string.Equals(extension, ".3dm", System.StringComparison.OrdinalIgnoreCase))
+      {
+        var file = FileIO.File3dm.Read(filePath);
+        if (file == null) return false;
+        var layers = new System.Collections.Generic.List<int>();
+        foreach (var layer in file.AllLayers) layers.Add(Layers.FindName(layer.Name)?.Index ?? Layers.Add(layer.Name, layer.Color));
+        foreach (var item in file.Objects)
+        {
+          var read = item.Attributes?.Duplicate() ?? CreateDefaultAttributes();
+          read.LayerIndex = read.LayerIndex >= 0 && read.LayerIndex < layers.Count ? layers[read.LayerIndex] : Layers.CurrentLayerIndex;
+          Objects.Add(item.Geometry.Duplicate(), read);
+        }
+        return true;
+      }
       if (!string.Equals(extension, ".stl", System.StringComparison.OrdinalIgnoreCase))
       {
         RhinoApp.WriteLine("No import plug-in reads {0} files.", extension);

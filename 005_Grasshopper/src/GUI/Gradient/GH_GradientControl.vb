@@ -107,6 +107,10 @@ Namespace Grasshopper.GUI.Gradient
       DA.SetData(0, New GH_Colour(m_gradient.ColourAt((t - l0) / (l1 - l0))))
     End Sub
 
+    Public Overrides Sub CreateAttributes()
+      m_attributes = New GH_GradientControlAttributes(Me)
+    End Sub
+
     Public Overrides Sub AppendAdditionalMenuItems(menu As ToolStripDropDown)
       MyBase.AppendAdditionalMenuItems(menu)
       Append_GradientMenu(menu, Sub(g)
@@ -143,6 +147,24 @@ Namespace Grasshopper.GUI.Gradient
         If gradient.Read(chunk) Then m_gradient = gradient
       End If
       Return MyBase.Read(reader)
+    End Function
+  End Class
+
+  ''' <summary>
+  ''' The gradient object on the canvas: a double click opens the gradient editor on its gradient.
+  ''' </summary>
+  Public Class GH_GradientControlAttributes
+    Inherits Grasshopper.Kernel.Attributes.GH_ComponentAttributes
+
+    Public Sub New(owner As GH_GradientControl)
+      MyBase.New(owner)
+    End Sub
+
+    Public Overrides Function RespondToMouseDoubleClick(sender As Canvas.GH_Canvas, e As GH_CanvasMouseEvent) As Canvas.GH_ObjectResponse
+      Dim control As GH_GradientControl = DirectCast(Owner, GH_GradientControl)
+      control.Gradient.DisplayGradientEditor()
+      control.ExpireSolution(True)
+      Return Canvas.GH_ObjectResponse.Handled
     End Function
   End Class
 End Namespace

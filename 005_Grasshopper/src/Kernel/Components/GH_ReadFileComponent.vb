@@ -243,6 +243,8 @@ Namespace Grasshopper.Kernel.Components
       parms.TreatWarningsAsErrors = False
       parms.WarningLevel = 4
       parms.ReferencedAssemblies.AddRange(GH_ScriptEditor.DefaultAssemblyLocations().ToArray())
+      ' System.dll: the parser code's embedded VB runtime needs System.ComponentModel.
+      If Not parms.ReferencedAssemblies.Contains(GetType(System.ComponentModel.EditorBrowsableAttribute).Assembly.Location) Then parms.ReferencedAssemblies.Add(GetType(System.ComponentModel.EditorBrowsableAttribute).Assembly.Location)
 
       Dim cDom As New GH_VBCodeProvider()
       Dim results As CompilerResults = cDom.CompileAssemblyFromSource(parms, New String() {Me.ParserCode.GetFullSource()})

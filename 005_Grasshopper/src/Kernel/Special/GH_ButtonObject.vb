@@ -89,8 +89,9 @@ Namespace Grasshopper.Kernel.Special
       Dim nrm As GH_Variant = GH_Convert.ParseExpression(ExpressionNormal, True)
       Dim pre As GH_Variant = GH_Convert.ParseExpression(ExpressionPressed, True)
 
-      If nrm Is Nothing Then m_exceptions.Add("Expression: """ & ExpressionNormal & """ could not be evaluated")
-      If pre Is Nothing Then m_exceptions.Add("Expression: """ & ExpressionPressed & """ could not be evaluated")
+      ' ParseExpression gives an empty variant, not Nothing, for text it cannot evaluate.
+      If nrm Is Nothing OrElse (nrm.Type = GH_VariantType.null AndAlso Not String.IsNullOrEmpty(ExpressionNormal)) Then m_exceptions.Add("Expression: """ & ExpressionNormal & """ could not be evaluated")
+      If pre Is Nothing OrElse (pre.Type = GH_VariantType.null AndAlso Not String.IsNullOrEmpty(ExpressionPressed)) Then m_exceptions.Add("Expression: """ & ExpressionPressed & """ could not be evaluated")
 
       ' A failed parse leaves the cached value Nothing for that state.
       m_valNormal = If(nrm Is Nothing, Nothing, nrm.ToGoo())

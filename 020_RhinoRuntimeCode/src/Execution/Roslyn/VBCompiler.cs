@@ -32,7 +32,8 @@ namespace Rhino.Runtime.Code.Execution.Roslyn
     public static bool TryCompile(VBCompileRequest cr, out byte[] data, out Diagnosis diagnosis)
     {
       VisualBasicCompilation cc = CreateVisualBasicCompilation(cr);
-      EmitOptions emitOpts = new EmitOptions(false, default(DebugInformationFormat), null, null, 0, 0UL, false, default, null, false, true, default, null, null, null);
+      // Embedded debug information, as in the C# compiler: the line of a run's error is read from it.
+      EmitOptions emitOpts = new EmitOptions(false, DebugInformationFormat.Embedded, null, null, 0, 0UL, false, default, null, false, true, default, null, null, null);
       using (MemoryStream ms = new MemoryStream())
       using (MemoryStream pdbms = new MemoryStream())
       {

@@ -12,8 +12,9 @@ namespace Rhino.DocObjects.Tables
     public RhinoDoc Document => m_doc;
     public int Count => m_items.Count;
     public int DocumentUserTextCount => m_items.Count;
-    public string GetKey(int i) { return m_items[i].Key; }
-    public string GetValue(int i) { return m_items[i].Value; }
+    /// <summary>The key at the index; null for an index outside the table, as the host gives.</summary>
+    public string GetKey(int i) { return i >= 0 && i < m_items.Count ? m_items[i].Key : null; }
+    public string GetValue(int i) { return i >= 0 && i < m_items.Count ? m_items[i].Value : null; }
     public string GetValue(string key) { var i = m_items.FindIndex(kv => kv.Key == key); return i < 0 ? null : m_items[i].Value; }
     public string GetValue(string section, string entry) { return GetValue(section + "\\" + entry); }
     public string SetString(string key, string value)

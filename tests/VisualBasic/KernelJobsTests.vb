@@ -1,0 +1,693 @@
+Imports System.Drawing
+Imports System.IO
+Imports Grasshopper.Kernel
+Imports Grasshopper.Kernel.Components
+Imports Grasshopper.Kernel.Data
+Imports Grasshopper.Kernel.Parameters
+Imports Grasshopper.Kernel.Special
+Imports Grasshopper.Kernel.Types
+Imports Rhino.Geometry
+
+''' <summary>
+''' The kernel jobs of part 005 as the program joins them: objects made by the component server,
+''' wired in a document and solved; the .gha libraries the server finds; the data-tree tools of
+''' Kernel/Components; the special objects; expressions, undo and redo, .ghx files.
+''' </summary>
+Public Class KernelJobsTests
+
+  ' The component server loads its libraries once per process.
+  Private Shared ReadOnly s_server As GH_ComponentServer = Grasshopper.Instances.ComponentServer
+
+  ''' <summary>An object of type T made by the component server from its proxy and added to the document.</summary>
+  Private Shared Function Place(Of T As IGH_DocumentObject)(ByVal document As GH_Document) As T
+    Dim proxy As IGH_ObjectProxy = s_server.ObjectProxies.Single(Function(p) p.Type Is GetType(T))
+    Dim obj As T = DirectCast(proxy.CreateInstance(), T)
+    document.AddObject(obj, False)
+    Return obj
+  End Function
+
+  ''' <summary>A generic param holding a tree written as "0;0=a,b|0;1=c" (numbers become numbers).</summary>
+  Private Shared Function Tree(ByVal document As GH_Document, ByVal spec As String) As Param_GenericObject
+    Dim param As New Param_GenericObject()
+    For Each part As String In spec.Split("|"c)
+      Dim halves As String() = part.Split("="c)
+      Dim path As New GH_Path()
+      path.FromString("{" & halves(0) & "}")
+      param.PersistentData.EnsurePath(path)
+      If halves(1).Length = 0 Then Continue For
+      For Each item As String In halves(1).Split(","c)
+        Dim number As Double
+        If item = "null" Then
+          param.PersistentData.Append(Nothing, path)
+        ElseIf Double.TryParse(item, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, number) Then
+          param.PersistentData.Append(New GH_Number(number), path)
+        Else
+          param.PersistentData.Append(New GH_String(item), path)
+        End If
+      Next
+    Next
+    document.AddObject(param, False)
+    Return param
+  End Function
+
+  ''' <summary>A tree written back in the form Tree reads, e.g. "0;0=1,2|0;1=3".</summary>
+  Private Shared Function Spec(ByVal tree As IGH_Structure) As String
+    Dim parts As New List(Of String)
+    For i As Integer = 0 To tree.PathCount - 1
+      Dim items As New List(Of String)
+      For Each goo As IGH_Goo In tree.Branch(i)
+        items.Add(If(goo Is Nothing, "null", goo.ToString()))
+      Next
+      parts.Add(tree.Paths(i).Format("{0}", ";") & "=" & String.Join(",", items))
+    Next
+    Return String.Join("|", parts)
+  End Function
+
+  Friend Shared Function Messages(ByVal obj As IGH_ActiveObject, ByVal level As GH_RuntimeMessageLevel) As String
+    Return String.Join("|", obj.RuntimeMessages(level))
+  End Function
+
+  Private Shared Sub Wire(ByVal target As IGH_Param, ByVal source As IGH_Param)
+    target.RemoveAllSources()
+    target.AddSource(source)
+  End Sub
+
+  Private Shared Sub Resolve(ByVal document As GH_Document)
+    For Each obj As IGH_ActiveObject In document.ActiveObjects()
+      obj.ExpireSolution(False)
+    Next
+    document.NewSolution(False)
+  End Sub
+
+  <Fact>
+  Public Sub ComponentServerLoadsTheGhaLibrariesBesideTheKernel()
+    Dim kernelFolder As String = Path.GetDirectoryName(GetType(GH_Document).Assembly.Location)
+    Dim math As GH_AssemblyInfo = s_server.Libraries.Single(Function(l) Path.GetFileName(l.Location) = "MathComponents.gha")
+    Assert.Equal(kernelFolder, Path.GetDirectoryName(math.Location))
+
+    ' Every object of the library is registered, made from its own assembly.
+    Dim proxies As List(Of IGH_ObjectProxy) = s_server.FindObjects(math.Id)
+    Assert.NotEmpty(proxies)
+    For Each proxy As IGH_ObjectProxy In proxies
+      Assert.Equal(math.Location, proxy.Location)
+      Assert.Same(math.Assembly, proxy.Type.Assembly)
+    Next
+    Dim emitted As IGH_DocumentObject = s_server.EmitObject(proxies(0).Guid)
+    Assert.Same(proxies(0).Type, emitted.GetType())
+    Assert.Same(math, s_server.FindAssemblyByObject(emitted))
+
+    ' The kernel's own objects are registered beside them.
+    Assert.Contains(s_server.ObjectProxies, Function(p) p.Type Is GetType(GH_GraftTreeComponent))
+    Assert.Contains(s_server.ObjectProxies, Function(p) p.Type Is GetType(GH_NumberSlider))
+  End Sub
+
+  <Fact>
+  Public Sub TreeToolsReshapeTreesInASolvedDocument()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim source As Param_GenericObject = Tree(document, "0;0=1,null,2|0;1=|0;2=3,4,5,6|1;0=7")
+
+    Dim clean As GH_CleanTreeComponent = Place(Of GH_CleanTreeComponent)(document)
+    Wire(clean.Params.Input(3), source)
+    Dim prune As GH_PruneTreeComponent = Place(Of GH_PruneTreeComponent)(document)
+    Wire(prune.Params.Input(0), source)
+    Dim minimum As Param_GenericObject = Tree(document, "0=2")
+    Wire(prune.Params.Input(1), minimum)
+    Dim trim As GH_TrimTreeComponent = Place(Of GH_TrimTreeComponent)(document)
+    Wire(trim.Params.Input(0), source)
+    Dim shift As GH_ShiftDataPathComponent = Place(Of GH_ShiftDataPathComponent)(document)
+    Wire(shift.Params.Input(0), source)
+    Dim flip As GH_FlipDataMatrixComponent = Place(Of GH_FlipDataMatrixComponent)(document)
+    Dim matrix As Param_GenericObject = Tree(document, "0;0=a,b|0;1=c,d,e")
+    Wire(flip.Params.Input(0), matrix)
+    Dim explode As GH_ExplodeTreeComponent = Place(Of GH_ExplodeTreeComponent)(document)
+    Wire(explode.Params.Input(0), matrix)
+    Dim unflatten As GH_UnflattenTreeComponent = Place(Of GH_UnflattenTreeComponent)(document)
+    Dim flat As Param_GenericObject = Tree(document, "0=1,2,3,4,5")
+    Wire(unflatten.Params.Input(0), flat)
+    Wire(unflatten.Params.Input(1), matrix)
+    Dim match As GH_MatchTreeComponent = Place(Of GH_MatchTreeComponent)(document)
+    Dim pair As Param_GenericObject = Tree(document, "5=x,y|6=z")
+    Wire(match.Params.Input(0), pair)
+    Wire(match.Params.Input(1), matrix)
+
+    document.NewSolution(False)
+
+    ' Nulls go; the empty branch stays unless asked.
+    Assert.Equal("0;0=1,2|0;1=|0;2=3,4,5,6|1;0=7", Spec(clean.Params.Output(0).VolatileData))
+    ' Branches under two items go.
+    Assert.Equal("0;0=1,null,2|0;2=3,4,5,6", Spec(prune.Params.Output(0).VolatileData))
+    ' The outermost level merges: {0;*} into {0}.
+    Assert.Equal("0=1,null,2,3,4,5,6|1=7", Spec(trim.Params.Output(0).VolatileData))
+    ' The default offset -1 drops the last index, merging like trim.
+    Assert.Equal("0=1,null,2,3,4,5,6|1=7", Spec(shift.Params.Output(0).VolatileData))
+    ' Rows become columns; the short column is padded.
+    Assert.Equal("0;0=a,c|0;1=b,d|0;2=null,e", Spec(flip.Params.Output(0).VolatileData))
+    ' One output per branch.
+    Assert.Equal("0;0=a,b", Spec(explode.Params.Output(0).VolatileData))
+    Assert.Equal("0;1=c,d,e", Spec(explode.Params.Output(1).VolatileData))
+    ' The guide's layout, the flat tree's items.
+    Assert.Equal("0;0=1,2|0;1=3,4,5", Spec(unflatten.Params.Output(0).VolatileData))
+    Assert.Equal("0;0=x,y|0;1=z", Spec(match.Params.Output(0).VolatileData))
+
+    ' The rules they rest on: empty branches removed on request, a depth below zero, a path
+    ' shifted away, paths of different lengths, too many items, unequal branch counts.
+    Dim removeEmpty As Param_GenericObject = Tree(document, "0=true")
+    Wire(clean.Params.Input(2), removeEmpty)
+    Dim depth As Param_GenericObject = Tree(document, "0=-1")
+    Wire(trim.Params.Input(1), depth)
+    Dim offset As Param_GenericObject = Tree(document, "0=-2")
+    Wire(shift.Params.Input(1), offset)
+    Wire(flip.Params.Input(0), source)
+    flat.PersistentData.Append(New GH_Number(6), New GH_Path(0))
+    Wire(match.Params.Input(1), source)
+    Resolve(document)
+    Assert.Equal("0;0=1,2|0;2=3,4,5,6|1;0=7", Spec(clean.Params.Output(0).VolatileData))
+    Assert.Contains("Depth has to be a positive integer", Messages(trim, GH_RuntimeMessageLevel.Error))
+    Assert.Equal("", Spec(shift.Params.Output(0).VolatileData))
+    Assert.Contains("Path {0:0} was shifted out of existence", Messages(shift, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("All paths may only differ at a single locus", Messages(flip, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("Flattened tree has more items than guide tree.", Messages(unflatten, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("Input trees must have equal number of paths", Messages(match, GH_RuntimeMessageLevel.Error))
+  End Sub
+
+  <Fact>
+  Public Sub PathToolsCompareSplitReplaceAndExtractPaths()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim source As Param_GenericObject = Tree(document, "0;0=a,b|0;1=c|1;0=d")
+    Dim paths As New Param_StructurePath()
+    For Each text As String In New String() {"{0;0}", "{0;1}", "{1;0}"}
+      Dim p As New GH_Path()
+      p.FromString(text)
+      paths.PersistentData.Append(New GH_StructurePath(p))
+    Next
+    document.AddObject(paths, False)
+
+    ' Item access: three paths against one mask, the mask repeated (longest list).
+    Dim compare As GH_PathCompareComponent = Place(Of GH_PathCompareComponent)(document)
+    Wire(compare.Params.Input(0), paths)
+    Dim mask As Param_GenericObject = Tree(document, "0={0;*}")
+    Wire(compare.Params.Input(1), mask)
+    Dim split As GH_TreeSplitComponent = Place(Of GH_TreeSplitComponent)(document)
+    Wire(split.Params.Input(0), source)
+    Wire(split.Params.Input(1), mask)
+    Dim replace As GH_ReplacePathComponent = Place(Of GH_ReplacePathComponent)(document)
+    Wire(replace.Params.Input(0), source)
+    Dim search As Param_GenericObject = Tree(document, "0={1;0}")
+    Wire(replace.Params.Input(1), search)
+    Dim replacement As Param_GenericObject = Tree(document, "0={7}")
+    Wire(replace.Params.Input(2), replacement)
+    Dim extract As GH_ExampleComponent_VarOutput = Place(Of GH_ExampleComponent_VarOutput)(document)
+    Wire(extract.Params.Input(0), source)
+
+    document.NewSolution(False)
+
+    Assert.Equal("0=True,True,False", Spec(compare.Params.Output(0).VolatileData))
+    Assert.Equal("0;0=a,b|0;1=c", Spec(split.Params.Output(0).VolatileData))
+    Assert.Equal("1;0=d", Spec(split.Params.Output(1).VolatileData))
+    Assert.Equal("0;0=a,b|0;1=c|7=d", Spec(replace.Params.Output(0).VolatileData))
+    Assert.Equal("{0:0}", extract.Params.Output(0).VolatileData.AllData(True).Single().ToString())
+    Assert.Contains("There are fewer outputs than paths in the tree.", Messages(extract, GH_RuntimeMessageLevel.Warning))
+
+    ' A mask that does not parse is an error and gives no comparison.
+    mask.PersistentData.Clear()
+    mask.PersistentData.Append(New GH_String("{0;"))
+    Resolve(document)
+    Assert.NotEmpty(Messages(compare, GH_RuntimeMessageLevel.Error))
+    Assert.True(compare.Params.Output(0).VolatileData.AllData(True).Count() = 0)
+  End Sub
+
+  <Fact>
+  Public Sub GroupToolsGroupNameMergeSplitAndUngroupGeometry()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim points As New Param_Point()
+    For i As Integer = 0 To 3
+      points.PersistentData.Append(New GH_Point(New Point3d(i, 0, 0)))
+    Next
+    document.AddObject(points, False)
+
+    Dim group As GH_GroupGeometryComponent = Place(Of GH_GroupGeometryComponent)(document)
+    Wire(group.Params.Input(0), points)
+    Dim named As GH_NamedGroupComponent = Place(Of GH_NamedGroupComponent)(document)
+    Wire(named.Params.Input(0), group.Params.Output(0))
+    Dim name As Param_GenericObject = Tree(document, "0=walls")
+    Wire(named.Params.Input(2), name)
+    Dim merge As GH_MergeGroupComponent = Place(Of GH_MergeGroupComponent)(document)
+    Wire(merge.Params.Input(0), named.Params.Output(0))
+    Wire(merge.Params.Input(1), group.Params.Output(0))
+    Dim split As GH_SplitGroupComponent = Place(Of GH_SplitGroupComponent)(document)
+    Wire(split.Params.Input(0), merge.Params.Output(0))
+    Dim indices As Param_GenericObject = Tree(document, "0=1,-1")
+    Wire(split.Params.Input(1), indices)
+    Dim wrap As Param_GenericObject = Tree(document, "0=true")
+    Wire(split.Params.Input(2), wrap)
+    Dim ungroup As GH_UngroupGeometryComponent = Place(Of GH_UngroupGeometryComponent)(document)
+    Wire(ungroup.Params.Input(0), split.Params.Output(0))
+
+    document.NewSolution(False)
+
+    Assert.Equal(4, DirectCast(group.Params.Output(0).VolatileData.AllData(True).Single(), GH_GeometryGroup).Objects.Count)
+    Assert.Equal("walls", named.Params.Output(2).VolatileData.AllData(True).Single().ToString())
+    Dim merged = DirectCast(merge.Params.Output(0).VolatileData.AllData(True).Single(), GH_GeometryGroup)
+    Assert.Equal(8, merged.Objects.Count)
+    Assert.Equal("walls", merged.Name)
+    ' Index -1 wraps to the last of the eight objects.
+    Dim xs As String = String.Join(",", ungroup.Params.Output(0).VolatileData.AllData(True).Select(Function(g) DirectCast(g, GH_Point).Value.X.ToString()))
+    Assert.Equal("1,3", xs)
+    Assert.Equal(6, DirectCast(split.Params.Output(1).VolatileData.AllData(True).Single(), GH_GeometryGroup).Objects.Count)
+  End Sub
+
+  <Fact>
+  Public Sub ItemAccessMatchesTheLongestListBranchByBranch()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim paths As New Param_StructurePath()
+    For Each item As String() In New String()() {New String() {"0", "{0;1}"}, New String() {"0", "{1;1}"}, New String() {"0", "{0;2}"}, New String() {"1", "{0;5}"}}
+      Dim p As New GH_Path()
+      p.FromString(item(1))
+      paths.PersistentData.Append(New GH_StructurePath(p), New GH_Path(Integer.Parse(item(0))))
+    Next
+    document.AddObject(paths, False)
+    Dim masks As Param_GenericObject = Tree(document, "0={0;*},{*;1}|1={1;*}")
+    Dim compare As GH_PathCompareComponent = Place(Of GH_PathCompareComponent)(document)
+    Wire(compare.Params.Input(0), paths)
+    Wire(compare.Params.Input(1), masks)
+
+    document.NewSolution(False)
+    ' Branch {0}: three paths against two masks, the last mask repeated for the third path.
+    ' Branch {1}: one path against its own branch's mask.
+    Assert.Equal("0=True,True,False|1=False", Spec(compare.Params.Output(0).VolatileData))
+
+    ' Grafting an input gives every item a branch of its own; flattening puts them in one.
+    compare.Params.Input(0).DataMapping = GH_DataMapping.Graft
+    Resolve(document)
+    Assert.Equal(4, compare.Params.Output(0).VolatileData.PathCount)
+    compare.Params.Input(0).DataMapping = GH_DataMapping.Flatten
+    compare.Params.Input(1).DataMapping = GH_DataMapping.Flatten
+    Resolve(document)
+    Assert.Equal("0=True,True,False,False", Spec(compare.Params.Output(0).VolatileData))
+  End Sub
+
+  <Fact>
+  Public Sub BuiltInParamsConvertWhatTheyAreGiven()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim panel As GH_Panel = Place(Of GH_Panel)(document)
+    panel.UserText = "3" & vbLf & "{1,2,3}" & vbLf & "abc"
+    panel.Properties.Multiline = False
+    Dim integers As Param_Integer = Place(Of Param_Integer)(document)
+    Dim points As Param_Point = Place(Of Param_Point)(document)
+    Dim booleans As Param_Boolean = Place(Of Param_Boolean)(document)
+    For Each param As IGH_Param In New IGH_Param() {integers, points, booleans}
+      param.AddSource(panel)
+    Next
+    Dim colourText As Param_GenericObject = Tree(document, "0=#FF0000")
+    Dim colours As Param_Colour = Place(Of Param_Colour)(document)
+    colours.AddSource(colourText)
+    document.NewSolution(False)
+
+    Assert.Equal("3", integers.VolatileData.AllData(True).First().ToString())
+    Assert.Equal(New Point3d(1, 2, 3), DirectCast(points.VolatileData.AllData(True).Single(), GH_Point).Value)
+    Assert.Equal("True", booleans.VolatileData.AllData(True).First().ToString())
+    Assert.Equal(Color.FromArgb(255, 0, 0).ToArgb(), DirectCast(colours.VolatileData.AllData(True).Single(), GH_Colour).Value.ToArgb())
+    ' Each param reports the items it could not read.
+    For Each param As IGH_Param In New IGH_Param() {integers, points, booleans}
+      Assert.Contains("Data conversion failed from Text to", Messages(param, GH_RuntimeMessageLevel.Error))
+    Next
+
+    ' Params convert what other params give them.
+    Dim numbers As Param_Number = Place(Of Param_Number)(document)
+    numbers.AddSource(integers)
+    Dim vectors As Param_Vector = Place(Of Param_Vector)(document)
+    vectors.AddSource(points)
+    document.NewSolution(False)
+    Assert.Equal("3", numbers.VolatileData.AllData(True).First().ToString())
+    Assert.Equal(New Vector3d(1, 2, 3), DirectCast(vectors.VolatileData.AllData(True).Single(), GH_Vector).Value)
+  End Sub
+
+  <Fact>
+  Public Sub SpecialObjectsGiveTheirValues()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim slider As GH_NumberSlider = Place(Of GH_NumberSlider)(document)
+    slider.Slider.DecimalPlaces = 1
+    slider.SetInitCode("0<3.14<10")
+    Dim toggle As GH_BooleanToggle = Place(Of GH_BooleanToggle)(document)
+    Dim button As GH_ButtonObject = Place(Of GH_ButtonObject)(document)
+    Dim list As GH_ValueList = Place(Of GH_ValueList)(document)
+    Dim swatch As GH_ColourSwatch = Place(Of GH_ColourSwatch)(document)
+    swatch.SwatchColour = Color.FromArgb(255, 10, 20, 30)
+    Dim panel As GH_Panel = Place(Of GH_Panel)(document)
+    panel.AddSource(slider)
+
+    document.NewSolution(False)
+    Assert.Equal("3.1", slider.VolatileData.AllData(True).Single().ToString())
+    Assert.Equal("False", toggle.VolatileData.AllData(True).Single().ToString())
+    Assert.Equal("False", button.VolatileData.AllData(True).Single().ToString())
+    Assert.Equal("1", list.VolatileData.AllData(True).Single().ToString())
+    Assert.Equal(Color.FromArgb(255, 10, 20, 30).ToArgb(), DirectCast(swatch.VolatileData.AllData(True).Single(), GH_Colour).Value.ToArgb())
+    ' A panel with a source shows the source's data.
+    Assert.Equal("3.1", panel.VolatileData.AllData(True).Single().ToString())
+
+    ' New values: the slider through an expression, the toggle on, the button pressed, two
+    ' items of a check list, the panel's own text once its source is gone.
+    slider.Expression = "x*2"
+    toggle.Value = True
+    button.ButtonDown = True
+    list.ListMode = GH_ValueListMode.CheckList
+    list.SelectItem(2)
+    panel.RemoveAllSources()
+    panel.UserText = "a\nb"
+    panel.Properties.SpecialCodes = True
+    panel.Properties.Multiline = False
+    Resolve(document)
+    Assert.Equal("6.2", slider.VolatileData.AllData(True).Single().ToString())
+    Assert.Equal("True", toggle.VolatileData.AllData(True).Single().ToString())
+    Assert.Equal("True", button.VolatileData.AllData(True).Single().ToString())
+    Assert.Equal("1,3", String.Join(",", list.VolatileData.AllData(True).Select(Function(g) g.ToString())))
+    Assert.Equal("a,b", String.Join(",", panel.VolatileData.AllData(True).Select(Function(g) g.ToString())))
+    panel.Properties.Multiline = True
+    Resolve(document)
+    Assert.Equal("a" & vbLf & "b", panel.VolatileData.AllData(True).Single().ToString())
+
+    ' Bad expressions are errors on the object that holds them.
+    slider.Expression = "x*"
+    button.ExpressionPressed = "1+"
+    button.EvaluateExpressions()
+    list.ListItems.Add(New GH_ValueListItem("Bad", "2*"))
+    list.SelectItem(4)
+    Resolve(document)
+    Assert.NotEmpty(Messages(slider, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("could not be evaluated", Messages(button, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("The expression of item 'Bad' could not be evaluated", Messages(list, GH_RuntimeMessageLevel.Error))
+  End Sub
+
+  <Fact>
+  Public Sub DocumentSavedAsGhxKeepsItsSpecialObjectsAndTheirValues()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim slider As GH_NumberSlider = Place(Of GH_NumberSlider)(document)
+    slider.SetInitCode("-5<2<5")
+    slider.Expression = "x+1"
+    Dim toggle As GH_BooleanToggle = Place(Of GH_BooleanToggle)(document)
+    toggle.Value = True
+    Dim list As GH_ValueList = Place(Of GH_ValueList)(document)
+    list.SelectItem(3)
+    Dim swatch As GH_ColourSwatch = Place(Of GH_ColourSwatch)(document)
+    swatch.SwatchColour = Color.FromArgb(200, 1, 2, 3)
+    Dim panel As GH_Panel = Place(Of GH_Panel)(document)
+    panel.UserText = "note"
+    Dim scribble As GH_Scribble = Place(Of GH_Scribble)(document)
+    scribble.Text = "Title"
+    Dim group As GH_Group = Place(Of GH_Group)(document)
+    group.Colour = Color.FromArgb(120, 0, 200, 0)
+    group.AddObject(slider.InstanceGuid)
+    group.AddObject(toggle.InstanceGuid)
+    Dim timer As GH_Timer = Place(Of GH_Timer)(document)
+    timer.Interval = 250
+    timer.AddTarget(slider)
+
+    Dim file As String = Path.Combine(Path.GetTempPath(), "kernel_" & Guid.NewGuid().ToString("N") & ".ghx")
+    Try
+      Assert.True(New GH_DocumentIO(document).Save(file))
+      Assert.StartsWith("<?xml", IO.File.ReadAllText(file))
+      Dim reader As New GH_DocumentIO()
+      Assert.True(reader.Open(file))
+      Dim opened As GH_Document = reader.Document
+      Assert.Equal(document.ObjectCount, opened.ObjectCount)
+      opened.Enabled = True
+      opened.NewSolution(False)
+
+      Dim find = Function(obj As IGH_DocumentObject) opened.FindObject(obj.InstanceGuid, True)
+      Assert.Equal("3", DirectCast(find(slider), GH_NumberSlider).VolatileData.AllData(True).Single().ToString())
+      Assert.Equal("True", DirectCast(find(toggle), GH_BooleanToggle).VolatileData.AllData(True).Single().ToString())
+      Assert.Equal("4", DirectCast(find(list), GH_ValueList).VolatileData.AllData(True).Single().ToString())
+      Assert.Equal(Color.FromArgb(200, 1, 2, 3).ToArgb(), DirectCast(find(swatch), GH_ColourSwatch).SwatchColour.ToArgb())
+      Assert.Equal("note", DirectCast(find(panel), GH_Panel).VolatileData.AllData(True).Single().ToString())
+      Assert.Equal("Title", DirectCast(find(scribble), GH_Scribble).Text)
+      Dim openedGroup As GH_Group = DirectCast(find(group), GH_Group)
+      Assert.Equal(Color.FromArgb(120, 0, 200, 0).ToArgb(), openedGroup.Colour.ToArgb())
+      Assert.Equal(New IGH_DocumentObject() {find(slider), find(toggle)}, openedGroup.Objects().ToArray())
+      Dim openedTimer As GH_Timer = DirectCast(find(timer), GH_Timer)
+      Assert.Equal(250, openedTimer.Interval)
+      Assert.Same(find(slider), openedTimer.Target(0))
+    Finally
+      If IO.File.Exists(file) Then IO.File.Delete(file)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub TimerExpiresItsTargetsForTheNextSolution()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim source As Param_GenericObject = Tree(document, "0=1")
+    Dim graft As GH_GraftTreeComponent = Place(Of GH_GraftTreeComponent)(document)
+    Wire(graft.Params.Input(0), source)
+    Dim timer As GH_Timer = Place(Of GH_Timer)(document)
+    ' New timers are off (locked), and stay off here: a running timer ticks only with the editor
+    ' shown, and a locked one collects no interval.
+    Assert.True(timer.Locked)
+    timer.AddTarget(source)
+    timer.AddTarget(source)
+    Assert.Equal(1, timer.TargetCount)
+    document.NewSolution(False)
+    Assert.Equal("0;0=1", Spec(graft.Params.Output(0).VolatileData))
+
+    ' A tick expires the targets; the next solution computes them again with the new data.
+    source.PersistentData.Clear()
+    source.PersistentData.Append(New GH_Number(2))
+    timer.ExpireTargets()
+    Assert.Equal(GH_SolutionPhase.Blank, graft.Phase)
+    document.NewSolution(False)
+    Assert.Equal("0;0=2", Spec(graft.Params.Output(0).VolatileData))
+
+    ' Too short an interval is raised to 10 with an error; deleted targets are cleaned away.
+    timer.Interval = 5
+    Assert.Equal(10, timer.Interval)
+    Assert.Contains("Interval cannot be less than 10 milliseconds", Messages(timer, GH_RuntimeMessageLevel.Error))
+    document.RemoveObject(source, False)
+    timer.CleanTargetList()
+    Assert.Equal(0, timer.TargetCount)
+  End Sub
+
+  <Fact>
+  Public Sub ExpressionsInParamsChangeTheirValuesAndUndo()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim source As Param_GenericObject = Tree(document, "0=1,2,3")
+    Dim numbers As Param_Number = Place(Of Param_Number)(document)
+    numbers.AddSource(source)
+    numbers.Expression = "x*2+1"
+    Dim integers As Param_Integer = Place(Of Param_Integer)(document)
+    integers.AddSource(source)
+    integers.Expression = "x^2"
+    document.NewSolution(False)
+    Assert.Equal("0=3,5,7", Spec(numbers.VolatileData))
+    Assert.Equal("0=1,4,9", Spec(integers.VolatileData))
+
+    ' The menu records the old expression for undo.
+    numbers.RecordUndoEvent("Expression", New GH_ExpressionUndoAction(numbers, numbers.Expression))
+    numbers.Expression = "sqrt(x"
+    Resolve(document)
+    Assert.Contains("Expression generated an error", Messages(numbers, GH_RuntimeMessageLevel.Error))
+    document.UndoServer.PerformUndo()
+    Assert.Equal("x*2+1", numbers.Expression)
+    Resolve(document)
+    Assert.Equal("0=3,5,7", Spec(numbers.VolatileData))
+  End Sub
+
+  <Fact>
+  Public Sub UndoAndRedoTakeBackAndRepeatEdits()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim panel As GH_Panel = Place(Of GH_Panel)(document)
+    panel.UserText = "1"
+    Dim numbers As Param_Number = Place(Of Param_Number)(document)
+    document.NewSolution(False)
+
+    ' A wire, a new panel text and a removed object, each recorded as the editor records them.
+    document.UndoUtil.RecordWireEvent("Wire", numbers)
+    numbers.AddSource(panel)
+    panel.SetUserText("2")
+    Dim other As Param_Number = Place(Of Param_Number)(document)
+    document.UndoUtil.RecordRemoveObjectEvent("Delete", other)
+    document.RemoveObject(other, False)
+    Resolve(document)
+    Assert.Equal("0=2", Spec(numbers.VolatileData))
+    Assert.Equal(3, document.UndoServer.UndoCount)
+
+    document.UndoServer.PerformUndo()
+    Assert.NotNull(document.FindObject(other.InstanceGuid, True))
+    document.UndoServer.PerformUndo()
+    Resolve(document)
+    Assert.Equal("1", panel.UserText)
+    Assert.Equal("0=1", Spec(numbers.VolatileData))
+    document.UndoServer.PerformUndo()
+    Assert.Equal(0, numbers.SourceCount)
+    Assert.Equal(3, document.UndoServer.RedoCount)
+
+    document.UndoServer.PerformRedo()
+    document.UndoServer.PerformRedo()
+    Resolve(document)
+    Assert.Equal("2", panel.UserText)
+    Assert.Same(panel, numbers.Sources.Single())
+    Assert.Equal("0=2", Spec(numbers.VolatileData))
+    document.UndoServer.PerformRedo()
+    Assert.Null(document.FindObject(other.InstanceGuid, True))
+    Assert.Equal(0, document.UndoServer.RedoCount)
+  End Sub
+
+  <Fact>
+  Public Sub DataDamReadFileSmoothNumbersAndHashWorkOnRealData()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim source As Param_GenericObject = Tree(document, "0=1,2")
+
+    ' The dam holds new data back until it is released (its button expires it with recompute).
+    Dim dam As GH_DataDamComponent = Place(Of GH_DataDamComponent)(document)
+    Wire(dam.Params.Input(0), source)
+    Dim smooth As GH_SmoothNumbersComponent = Place(Of GH_SmoothNumbersComponent)(document)
+    Wire(smooth.Params.Input(0), source)
+    Dim hash As GH_HashComponent = Place(Of GH_HashComponent)(document)
+    Wire(hash.Params.Input(0), source)
+    document.NewSolution(False)
+    Assert.Equal("0=1,2", Spec(dam.Params.Output(0).VolatileData))
+    ' The first numbers pass through unsmoothed.
+    Assert.Equal("0=1,2", Spec(smooth.Params.Output(0).VolatileData))
+    Dim firstHash As String = hash.Params.Output(0).VolatileData.AllData(True).Single().ToString()
+
+    source.PersistentData.Clear()
+    source.PersistentData.Append(New GH_Number(3), New GH_Path(0))
+    source.ExpireSolution(False)
+    document.NewSolution(False)
+    Assert.True(dam.TransferPossible)
+    Assert.Equal("0=1,2", Spec(dam.Params.Output(0).VolatileData))
+    ' A new layout is not smoothed either.
+    Assert.Equal("0=3", Spec(smooth.Params.Output(0).VolatileData))
+    ' The hash is of the component's params (their names, access, types, data), not of the wired data.
+    Assert.Equal(firstHash, hash.Params.Output(0).VolatileData.AllData(True).Single().ToString())
+    hash.Params.Input(1).NickName = "T"
+    hash.ExpireSolution(False)
+    document.NewSolution(False)
+    Assert.NotEqual(firstHash, hash.Params.Output(0).VolatileData.AllData(True).Single().ToString())
+    dam.ExpireSolution(True)
+    Assert.Equal("0=3", Spec(dam.Params.Output(0).VolatileData))
+    Assert.False(dam.TransferPossible)
+
+    ' The file reader gives one item per line, and an error for a missing file.
+    Dim file As String = Path.Combine(Path.GetTempPath(), "kernel_" & Guid.NewGuid().ToString("N") & ".txt")
+    Dim reader As GH_ReadFileComponent = Place(Of GH_ReadFileComponent)(document)
+    Try
+      IO.File.WriteAllLines(file, New String() {"alpha", "beta"})
+      Dim name As New Param_String()
+      name.PersistentData.Append(New GH_String(file))
+      document.AddObject(name, False)
+      Wire(reader.Params.Input(0), name)
+      document.NewSolution(False)
+      Assert.Equal("0;0=alpha,beta", Spec(reader.Params.Output(0).VolatileData))
+      name.PersistentData.Clear()
+      name.PersistentData.Append(New GH_String(file & ".missing"))
+      Resolve(document)
+      Assert.Contains("File content parsing failed", Messages(reader, GH_RuntimeMessageLevel.Error))
+    Finally
+      document.RemoveObject(reader, False)
+      If IO.File.Exists(file) Then IO.File.Delete(file)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub ObsoleteTreeComponentsUpgradeToTheCurrentOnesKeepingTheirWires()
+    Dim upgraders As List(Of IGH_UpgradeObject) = s_server.Upgraders.Where(Function(u) u.GetType().Namespace = "Grasshopper.Kernel.Components").ToList()
+    ' Clean, flatten, simplify, explode (the tree tools), the 3D text tag and the stream gate.
+    Assert.True(upgraders.Count >= 5)
+    Dim treeUpgraders = upgraders.Where(Function(u) TypeOf s_server.EmitObject(u.UpgradeFrom) Is GH_Component AndAlso DirectCast(s_server.EmitObject(u.UpgradeFrom), GH_Component).Category = "Sets").ToList()
+    Assert.Equal(4, treeUpgraders.Count)
+    For Each upgrader As IGH_UpgradeObject In treeUpgraders
+      Dim document As New GH_Document() With {.Enabled = True}
+      Dim source As Param_GenericObject = Tree(document, "0=1,2")
+      Dim old As IGH_Component = DirectCast(s_server.EmitObject(upgrader.UpgradeFrom), IGH_Component)
+      document.AddObject(old, False)
+      old.Params.Input(0).AddSource(source)
+      Dim target As New Param_GenericObject()
+      document.AddObject(target, False)
+      target.AddSource(old.Params.Output(0))
+
+      Dim upgraded As IGH_DocumentObject = upgrader.Upgrade(old, document)
+      Assert.Equal(upgrader.UpgradeTo, upgraded.ComponentGuid)
+      Assert.Null(document.FindObject(old.InstanceGuid, True))
+      Assert.Same(upgraded, document.FindObject(upgraded.InstanceGuid, True))
+      Dim current As IGH_Component = DirectCast(upgraded, IGH_Component)
+      Assert.Same(source, current.Params.Input.Single(Function(p) p.SourceCount > 0).Sources.Single())
+      Assert.Same(current, target.Sources.Single().Attributes.GetTopLevel.DocObject)
+      document.NewSolution(False)
+      Assert.Equal(2, target.VolatileData.DataCount)
+    Next
+  End Sub
+
+End Class
+
+''' <summary>The kernel's text tag, custom preview and curvature graph components, which preview and bake into the host document.</summary>
+<Collection("Host document")>
+Public Class KernelJobsHostTests
+
+  Private Shared ReadOnly s_server As GH_ComponentServer = Grasshopper.Instances.ComponentServer
+
+  <Fact>
+  Public Sub TextTagsPreviewAndBakeTheirText()
+    Dim host As New Rhino.RhinoDoc()
+    Rhino.RhinoDoc.ActiveDoc = host
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim planes As New Param_Plane()
+    planes.PersistentData.Append(New GH_Plane(New Plane(New Point3d(10, 0, 0), Vector3d.ZAxis)))
+    planes.PersistentData.Append(New GH_Plane(New Plane(New Point3d(0, 20, 0), Vector3d.ZAxis)))
+    document.AddObject(planes, False)
+    Dim text As New Param_String()
+    text.PersistentData.Append(New GH_String("Tag"))
+    document.AddObject(text, False)
+    Dim tag3d As GH_TextTag3DComponent = DirectCast(s_server.EmitObject(New GH_TextTag3DComponent().ComponentGuid), GH_TextTag3DComponent)
+    document.AddObject(tag3d, False)
+    tag3d.Params.Input(0).AddSource(planes)
+    tag3d.Params.Input(1).AddSource(text)
+    Dim tag As GH_TextTagComponent = DirectCast(s_server.EmitObject(New GH_TextTagComponent().ComponentGuid), GH_TextTagComponent)
+    document.AddObject(tag, False)
+    tag.Params.Input(0).AddSource(planes)
+    tag.Params.Input(1).AddSource(text)
+    document.NewSolution(False)
+
+    ' Both tags lie in the preview box; one text per location is baked.
+    Assert.True(tag3d.ClippingBox.Contains(New Point3d(10, 0, 0)) AndAlso tag3d.ClippingBox.Max.Y >= 20)
+    Assert.True(tag.ClippingBox.Contains(New Point3d(0, 20, 0)))
+    Dim ids As New List(Of Guid)
+    tag3d.BakeGeometry(host, Nothing, ids)
+    Assert.Equal(2, ids.Count)
+    Assert.Equal("Tag", DirectCast(host.Objects.Find(ids(1)).Geometry, TextEntity).PlainText)
+  End Sub
+
+  <Fact>
+  Public Sub CustomPreviewAndCurvatureGraphTakeTheirGeometry()
+    Dim host As New Rhino.RhinoDoc()
+    Rhino.RhinoDoc.ActiveDoc = host
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim curves As New Param_Curve()
+    curves.PersistentData.Append(New GH_Curve(New ArcCurve(New Circle(New Point3d(5, 5, 0), 2))))
+    document.AddObject(curves, False)
+    Dim colour As New Param_Colour()
+    colour.PersistentData.Append(New GH_Colour(Color.FromArgb(255, 200, 0, 0)))
+    document.AddObject(colour, False)
+
+    Dim preview As GH_CustomPreviewComponent = DirectCast(s_server.EmitObject(New GH_CustomPreviewComponent().ComponentGuid), GH_CustomPreviewComponent)
+    document.AddObject(preview, False)
+    preview.Params.Input(0).AddSource(curves)
+    preview.Params.Input(1).AddSource(colour)
+    Dim graph As GH_CurvatureGraphComponent = DirectCast(s_server.EmitObject(New GH_CurvatureGraphComponent().ComponentGuid), GH_CurvatureGraphComponent)
+    document.AddObject(graph, False)
+    graph.Params.Input(0).AddSource(curves)
+    Dim density As New Param_Integer()
+    density.PersistentData.Append(New GH_Integer(0))
+    document.AddObject(density, False)
+    graph.Params.Input(1).AddSource(density)
+    document.NewSolution(False)
+
+    ' The preview box is the circle's; its bake keeps the colour of the material.
+    Assert.Equal(3.0, preview.ClippingBox.Min.X, 6)
+    Assert.Equal(7.0, preview.ClippingBox.Max.Y, 6)
+    Dim ids As New List(Of Guid)
+    preview.BakeGeometry(host, Nothing, ids)
+    Dim baked As Rhino.DocObjects.RhinoObject = host.Objects.Find(ids.Single())
+    Assert.Equal(Color.FromArgb(255, 200, 0, 0).ToArgb(), baked.RenderMaterial.ToMaterial(Rhino.Render.RenderTexture.TextureGeneration.Skip).DiffuseColor.ToArgb())
+    ' A density below one is raised to one, with a warning.
+    Assert.Contains("The Density of a curvature graph must be larger than zero.", KernelJobsTests.Messages(graph, GH_RuntimeMessageLevel.Warning))
+  End Sub
+
+End Class
