@@ -60,7 +60,8 @@ Public Class GalapagosFitnessLinker
 NoTarget:
 
     sender.Refresh()
-    Return GH_ObjectResponse.Handled
+    ' Ignore keeps the interaction on the canvas until the mouse is released.
+    Return GH_ObjectResponse.Ignore
   End Function
 
   Public Overrides Function RespondToMouseUp(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse

@@ -87,7 +87,8 @@ Public Class GalapagosGenomeLinker
     End If
     sender.Refresh()
 
-    Return GH_ObjectResponse.Handled
+    ' Ignore keeps the interaction on the canvas until the mouse is released.
+    Return GH_ObjectResponse.Ignore
   End Function
 
   Public Overrides Function RespondToMouseUp(ByVal sender As Grasshopper.GUI.Canvas.GH_Canvas, ByVal e As Grasshopper.GUI.GH_CanvasMouseEvent) As Grasshopper.GUI.Canvas.GH_ObjectResponse

@@ -754,6 +754,7 @@ Public Class GalapagosEditor
         Dim output As IGH_Param = doc.FindParameter(m_owner.Output)
         If (output Is Nothing) Then
             Call Grasshopper.Tracing.Assert(New Guid("{8F18B8C3-E29A-4a87-AB52-57859986BC25}"), "Phenotype parameter could not be found")
+            m_delegate = Nothing
             Exit Sub
         Else
             m_delegate.PhenoType = output

@@ -5,11 +5,15 @@ Imports GalapagosComponents
 Imports Grasshopper.Kernel
 Imports Grasshopper.Kernel.Special
 Imports Grasshopper.Kernel.Types
+Imports Grasshopper.GUI
+Imports Grasshopper.GUI.Canvas
 
 ''' <summary>
 ''' The evolutionary solver of parts 007 and 036: a number slider (gene) and the result of an
 ''' expression of it (fitness) are wired into the Galapagos object, the solver runs on the document
-''' and leaves the slider at the fittest value.
+''' and leaves the slider at the fittest value. On the editor's canvas, a gene pool and a fitness are
+''' wired into the object by dragging from its grips, and its window (opened by a double click) runs
+''' the annealing solver.
 ''' </summary>
 Public Class GalapagosComponentsTests
 
@@ -67,6 +71,152 @@ Public Class GalapagosComponentsTests
     ' The run ends by putting the fittest genome back on the slider.
     Assert.InRange(CDbl(m.Slider.CurrentValue), 6.5, 7.5)
     Assert.True(CDbl(m.Fitness.VolatileData.AllData(True).Single().ScriptVariable()) > 99.5)
+  End Sub
+
+  ''' <summary>Presses at one canvas point and releases at another, moving in two steps.</summary>
+  Private Shared Sub Drag(ByVal canvas As GH_Canvas, ByVal from As Drawing.PointF, ByVal [to] As Drawing.PointF)
+    Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+    Dim a As Drawing.PointF = canvas.Viewport.ProjectPoint(from)
+    Dim b As Drawing.PointF = canvas.Viewport.ProjectPoint([to])
+    Dim mid As New Drawing.PointF(0.5F * (a.X + b.X), 0.5F * (a.Y + b.Y))
+    GetType(Control).GetMethod("OnMouseDown", flags).Invoke(canvas, {New MouseEventArgs(MouseButtons.Left, 1, CInt(a.X), CInt(a.Y), 0)})
+    GetType(Control).GetMethod("OnMouseMove", flags).Invoke(canvas, {New MouseEventArgs(MouseButtons.Left, 0, CInt(mid.X), CInt(mid.Y), 0)})
+    GetType(Control).GetMethod("OnMouseMove", flags).Invoke(canvas, {New MouseEventArgs(MouseButtons.Left, 0, CInt(b.X), CInt(b.Y), 0)})
+    GetType(Control).GetMethod("OnMouseUp", flags).Invoke(canvas, {New MouseEventArgs(MouseButtons.Left, 1, CInt(b.X), CInt(b.Y), 0)})
+    Application.DoEvents()
+  End Sub
+
+  Private Shared Function Place(ByVal canvas As GH_Canvas, ByVal obj As IGH_DocumentObject, ByVal x As Single, ByVal y As Single) As IGH_DocumentObject
+    obj.CreateAttributes()
+    obj.Attributes.Pivot = New Drawing.PointF(x, y)
+    canvas.Document.AddObject(obj, False)
+    obj.Attributes.ExpireLayout()
+    obj.Attributes.PerformLayout()
+    Return obj
+  End Function
+
+  <Fact>
+  Public Sub GenePoolAndFitnessWiredOnTheCanvasAreAnnealedFromTheWindow()
+    ' The editor the host command opens, with a new document: a gene pool of two genes (0 to 10),
+    ' F(x) = 100-(x-7)^2 of the pool, and the Galapagos object.
+    Dim ed As GH_DocumentEditor = GrasshopperEditorMenuTests.Editor()
+    GrasshopperEditorMenuTests.Click(ed, "mnuNewDocument")
+    Dim canvas As GH_Canvas = GrasshopperEditorMenuTests.Canvas
+    Dim pool As GalapagosGeneListObject = DirectCast(s_server.EmitObject(New Guid("{21553C44-EA62-475e-A8BB-62B2A3EE5CA5}")), GalapagosGeneListObject)
+    pool.Count = 2
+    pool.Maximum = 10D
+    Place(canvas, pool, 100, 100)
+    Dim text As New Parameters.Param_String()
+    text.PersistentData.Append(New GH_String("100-(x-7)^2"))
+    Place(canvas, text, 100, 300)
+    Dim f As IGH_Component = DirectCast(Place(canvas, s_server.EmitObject(New Guid("{0B7D1129-7B88-4322-AAD3-56FD1036A8F6}")), 400, 200), IGH_Component)
+    f.Params.Input(0).AddSource(text)
+    f.Params.Input(1).AddSource(pool)
+    Dim galapagos As GalapagosObject = DirectCast(Place(canvas, s_server.EmitObject(New Guid("{E6DD2904-14BC-455b-8376-948BF2E3A7BC}")), 400, 450), GalapagosObject)
+    ' The editor leaves its new document disabled (as the editor's own tests find); it is enabled here.
+    canvas.Document.Enabled = True
+    canvas.Document.NewSolution(False)
+
+    ' Wires are dragged from the object's gene grip to the pool and from its fitness grip to the
+    ' output of F(x).
+    Dim attributes As GalapagosObjectAttributes = DirectCast(galapagos.Attributes, GalapagosObjectAttributes)
+    Dim box As Drawing.RectangleF = pool.Attributes.Bounds
+    Drag(canvas, attributes.GeneGrip + New Drawing.SizeF(4, 0), New Drawing.PointF(box.X + 0.5F * box.Width, box.Y + 0.5F * box.Height))
+    Assert.Equal(New Guid() {pool.InstanceGuid}, galapagos.Inputs.ToArray())
+    box = f.Params.Output(0).Attributes.Bounds
+    Drag(canvas, attributes.FitnessGrip - New Drawing.SizeF(0, 4), New Drawing.PointF(box.X + 0.5F * box.Width, box.Y + 0.5F * box.Height))
+    Assert.Equal(f.Params.Output(0).InstanceGuid, galapagos.Output)
+
+    ' A fitness goal the solver can reach (the run ends there) and a time limit.
+    galapagos.Settings.Threshold = 99.5
+    galapagos.Settings.UseRuntimeLimit = True
+    galapagos.Settings.RuntimeLimit = TimeSpan.FromSeconds(60)
+    ' A double click on the object opens its window; the annealing solver is chosen and started.
+    box = attributes.Bounds
+    Dim at As Drawing.PointF = canvas.Viewport.ProjectPoint(New Drawing.PointF(box.Right - 10, box.Y + 0.5F * box.Height))
+    GetType(Control).GetMethod("OnMouseDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(canvas, {New MouseEventArgs(MouseButtons.Left, 2, CInt(at.X), CInt(at.Y), 0)})
+    Dim window As GalapagosEditor = Application.OpenForms.OfType(Of GalapagosEditor)().Single()
+    Try
+      Application.DoEvents()
+      Dim button As Func(Of String, ToolStripItem) = Function(name) DirectCast(GetType(GalapagosEditor).GetProperty(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(window), ToolStripItem)
+      button("SA_SolverButton").PerformClick()
+      DirectCast(button("StartSolver"), ToolStripSplitButton).PerformButtonClick()
+    Finally
+      window.Close()
+    End Try
+    ' The run ends by putting the fittest genome back on the pool: both genes within 1 of 7.
+    Assert.True(CDbl(f.Params.Output(0).VolatileData.AllData(True).Select(Function(g) CDbl(g.ScriptVariable())).Average()) >= 99.5)
+    Assert.InRange(CDbl(pool.Value(0)), 6.0, 8.0)
+    Assert.InRange(CDbl(pool.Value(1)), 6.0, 8.0)
+  End Sub
+
+  <Fact>
+  Public Sub StartWithoutAFitnessWireIsRefusedAndTheWindowGoesBackToEditing()
+    Dim m As New Model("x")
+    m.Galapagos.Output = Guid.Empty
+    Dim editor As New GalapagosEditor()
+    editor.SetOwner(m.Galapagos)
+    editor.Show()
+    ' The refusal is an assert dialog; the user closes it.
+    Dim message As String = Nothing
+    Dim timer As New Timer With {.Interval = 50}
+    AddHandler timer.Tick,
+      Sub()
+        Dim dialog As GH_ASSERT_DIALOG = Application.OpenForms.OfType(Of GH_ASSERT_DIALOG)().FirstOrDefault(Function(d) d.Visible)
+        If dialog Is Nothing Then Return
+        timer.Stop()
+        message = dialog.Message
+        dialog.Close()
+      End Sub
+    Try
+      Application.DoEvents()
+      timer.Start()
+      Dim item As Func(Of String, ToolStripItem) = Function(name) DirectCast(GetType(GalapagosEditor).GetProperty(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(editor), ToolStripItem)
+      DirectCast(item("StartSolver"), ToolStripSplitButton).PerformButtonClick()
+      Assert.Equal("Phenotype parameter could not be found", message)
+      Assert.True(item("StartSolver").Enabled)
+      Assert.False(item("SolverStop").Enabled)
+    Finally
+      timer.Dispose()
+      editor.Close()
+    End Try
+    Assert.Equal(1D, m.Slider.CurrentValue)
+  End Sub
+
+  <Fact>
+  Public Sub GenePoolMenuEditsItsRangeAndRandomizesWithinIt()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim pool As GalapagosGeneListObject = DirectCast(s_server.EmitObject(New Guid("{21553C44-EA62-475e-A8BB-62B2A3EE5CA5}")), GalapagosGeneListObject)
+    document.AddObject(pool, False)
+    document.NewSolution(False)
+    Dim menu As New ContextMenuStrip()
+    pool.AppendMenuItems(menu)
+    Dim item As Func(Of String, ToolStripItem) = Function(text) menu.Items.OfType(Of ToolStripItem)().Single(Function(i) i.Text = text)
+    ' Edit...: three genes in 0 to 20; the values (at the middle of 0 to 100) keep their place.
+    Dim answered As Integer = 0
+    Dim timer As New Timer With {.Interval = 50}
+    AddHandler timer.Tick,
+      Sub()
+        Dim dialog As GalapagosGeneListEditor = Application.OpenForms.OfType(Of GalapagosGeneListEditor)().FirstOrDefault(Function(d) d.Visible)
+        If dialog Is Nothing Then Return
+        timer.Stop()
+        answered += 1
+        Dim named As Func(Of String, Control) = Function(name) dialog.Controls.Find(name, True).Single()
+        DirectCast(named("CountScroller"), GH_DigitScroller).Value = 3
+        DirectCast(named("MaximumScroller"), GH_DigitScroller).Value = 20
+        DirectCast(named("OKButton"), Button).PerformClick()
+      End Sub
+    Try
+      timer.Start()
+      item("Edit...").PerformClick()
+    Finally
+      timer.Dispose()
+    End Try
+    Assert.Equal(1, answered)
+    Assert.Equal(New Double() {10, 10, 10}, pool.VolatileData.AllData(True).Select(Function(g) CDbl(g.ScriptVariable())).ToArray())
+    ' Randomize 10% moves each value by at most a tenth of the range.
+    item("Randomize 10%").PerformClick()
+    Assert.All(pool.VolatileData.AllData(True), Sub(g) Assert.InRange(CDbl(g.ScriptVariable()), 8.0, 12.0))
   End Sub
 
   <Fact>

@@ -470,23 +470,33 @@ Public Class KernelJobsTests
     Dim source As Param_GenericObject = Tree(document, "0=1,2,3")
     Dim numbers As Param_Number = Place(Of Param_Number)(document)
     numbers.AddSource(source)
-    numbers.Expression = "x*2+1"
     Dim integers As Param_Integer = Place(Of Param_Integer)(document)
     integers.AddSource(source)
-    integers.Expression = "x^2"
+    ' Typed into the Expression box of each param's menu, Enter commits.
+    TypeExpression(numbers, "x*2+1")
+    TypeExpression(integers, "x^2")
     document.NewSolution(False)
     Assert.Equal("0=3,5,7", Spec(numbers.VolatileData))
     Assert.Equal("0=1,4,9", Spec(integers.VolatileData))
 
-    ' The menu records the old expression for undo.
-    numbers.RecordUndoEvent("Expression", New GH_ExpressionUndoAction(numbers, numbers.Expression))
-    numbers.Expression = "sqrt(x"
-    Resolve(document)
+    ' A broken expression is an error; the menu recorded the old one for undo.
+    TypeExpression(numbers, "sqrt(x")
     Assert.Contains("Expression generated an error", Messages(numbers, GH_RuntimeMessageLevel.Error))
     document.UndoServer.PerformUndo()
-    Assert.Equal("x*2+1", numbers.Expression)
     Resolve(document)
     Assert.Equal("0=3,5,7", Spec(numbers.VolatileData))
+  End Sub
+
+  Private Shared Sub TypeExpression(ByVal param As IGH_Param, ByVal expression As String)
+    Using menu As New System.Windows.Forms.ContextMenuStrip()
+      param.AppendMenuItems(menu)
+      Dim item = menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().Single(Function(i) i.Text = "Expression")
+      Dim box As System.Windows.Forms.ToolStripTextBox = item.DropDown.Items.OfType(Of System.Windows.Forms.ToolStripTextBox)().Single()
+      box.Text = expression
+      ' Enter in the box commits the text.
+      Dim onKeyDown = GetType(System.Windows.Forms.ToolStripControlHost).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+      onKeyDown.Invoke(box, New Object() {New System.Windows.Forms.KeyEventArgs(System.Windows.Forms.Keys.Enter)})
+    End Using
   End Sub
 
   <Fact>
@@ -615,9 +625,65 @@ Public Class KernelJobsTests
     Next
   End Sub
 
+  <Fact>
+  Public Sub UnknownObjectsOpenAsPlaceholdersAndSaveBackUnchanged()
+    Dim document As New GH_Document()
+    Dim source As Param_GenericObject = Tree(document, "0=1")
+    Dim graft As GH_GraftTreeComponent = Place(Of GH_GraftTreeComponent)(document)
+    Wire(graft.Params.Input(0), source)
+    Dim file As String = Path.Combine(Path.GetTempPath(), "kernel_" & Guid.NewGuid().ToString("N") & ".ghx")
+    Dim unknown As Guid = Guid.NewGuid()
+    Dim download As Boolean = Grasshopper.CentralSettings.TryDownloadMissingPlugins
+    ' No search for the missing library (it would ask in a window).
+    Grasshopper.CentralSettings.TryDownloadMissingPlugins = False
+    Try
+      Assert.True(New GH_DocumentIO(document).Save(file))
+      ' The file as another machine sees it: the graft component is of a library it lacks.
+      IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace(graft.ComponentGuid.ToString(), unknown.ToString()))
+
+      Dim reader As New GH_DocumentIO()
+      Assert.True(reader.Open(file))
+      Dim placeholder As IGH_DocumentObject = reader.Document.FindObject(graft.InstanceGuid, True)
+      Assert.Equal("GH_PlaceholderComponent", placeholder.GetType().Name)
+      Assert.Equal(unknown, placeholder.ComponentGuid)
+      Assert.Equal(2, reader.Document.ObjectCount)
+
+      ' Saved again, the placeholder writes the object back as it was read.
+      Assert.True(New GH_DocumentIO(reader.Document).Save(file))
+      IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace(unknown.ToString(), graft.ComponentGuid.ToString()))
+      Dim again As New GH_DocumentIO()
+      Assert.True(again.Open(file))
+      Dim restored = DirectCast(again.Document.FindObject(graft.InstanceGuid, True), GH_GraftTreeComponent)
+      Assert.Equal(source.InstanceGuid, restored.Params.Input(0).Sources.Single().InstanceGuid)
+    Finally
+      Grasshopper.CentralSettings.TryDownloadMissingPlugins = download
+      If IO.File.Exists(file) Then IO.File.Delete(file)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub HiddenObsoleteTreeComponentsStillComputeForOldFiles()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim source As Param_GenericObject = Tree(document, "0=1,null,2")
+    Dim isNull As GH_IsNullDataComponent_OBSOLETE = Place(Of GH_IsNullDataComponent_OBSOLETE)(document)
+    Wire(isNull.Params.Input(0), source)
+    Dim graft As GH_GraftTreeComponent_OBSOLETE = Place(Of GH_GraftTreeComponent_OBSOLETE)(document)
+    Wire(graft.Params.Input(0), source)
+    document.NewSolution(False)
+    Assert.Equal("0=False,True,False", Spec(isNull.Params.Output(0).VolatileData))
+    ' Nulls are grafted too, unless S strips them.
+    Assert.Equal("0;0=1|0;1=null|0;2=2", Spec(graft.Params.Output(0).VolatileData))
+    Wire(graft.Params.Input(1), Tree(document, "0=true"))
+    Resolve(document)
+    Assert.Equal("0;0=1|0;2=2", Spec(graft.Params.Output(0).VolatileData))
+  End Sub
+
 End Class
 
-''' <summary>The kernel's text tag, custom preview and curvature graph components, which preview and bake into the host document.</summary>
+''' <summary>
+''' The kernel's parts that read and write the host document: text tag, custom preview and curvature
+''' graph components, and the getters behind the params' Set one/Set many menu items.
+''' </summary>
 <Collection("Host document")>
 Public Class KernelJobsHostTests
 
@@ -688,6 +754,47 @@ Public Class KernelJobsHostTests
     Assert.Equal(Color.FromArgb(255, 200, 0, 0).ToArgb(), baked.RenderMaterial.ToMaterial(Rhino.Render.RenderTexture.TextureGeneration.Skip).DiffuseColor.ToArgb())
     ' A density below one is raised to one, with a warning.
     Assert.Contains("The Density of a curvature graph must be larger than zero.", KernelJobsTests.Messages(graph, GH_RuntimeMessageLevel.Warning))
+  End Sub
+
+  <Fact>
+  Public Sub ParamMenusSetTheirDataFromTheHostObjectsPicked()
+    Dim host As New Rhino.RhinoDoc()
+    Rhino.RhinoDoc.ActiveDoc = host
+    Dim lineId As Guid = host.Objects.AddLine(New Line(0, 0, 0, 6, 0, 0))
+    Dim pointIds As Guid() = {host.Objects.AddPoint(New Point3d(1, 2, 3)), host.Objects.AddPoint(New Point3d(4, 5, 6))}
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim curves As Param_Curve = DirectCast(s_server.EmitObject(New Param_Curve().ComponentGuid), Param_Curve)
+    document.AddObject(curves, False)
+    Dim geometry As Param_Geometry = DirectCast(s_server.EmitObject(New Param_Geometry().ComponentGuid), Param_Geometry)
+    document.AddObject(geometry, False)
+
+    ' The picks are the host's selected objects.
+    host.Objects.Find(lineId).Select(True)
+    Click(curves, "Set one Curve")
+    host.Objects.UnselectAll()
+    For Each id As Guid In pointIds
+      host.Objects.Find(id).Select(True)
+    Next
+    Click(geometry, "Set many Geometries")
+    host.Objects.UnselectAll()
+    document.NewSolution(False)
+
+    Assert.Equal(6.0, DirectCast(curves.VolatileData.AllData(True).Single(), GH_Curve).Value.GetLength(), 6)
+    Assert.Equal("1,2,3 4,5,6", String.Join(" ", geometry.VolatileData.AllData(True).Select(Function(g) DirectCast(g, GH_Point).Value.ToString())))
+    ' The curve param holds a reference to the host object; the pick is undone as one step.
+    Assert.Equal(lineId, DirectCast(curves.PersistentData.AllData(True).Single(), GH_Curve).ReferenceID)
+    document.UndoServer.PerformUndo()
+    Assert.Equal(0, geometry.PersistentData.DataCount)
+  End Sub
+
+  Private Shared Sub Click(ByVal param As IGH_Param, ByVal text As String)
+    Using menu As New System.Windows.Forms.ContextMenuStrip()
+      param.AppendMenuItems(menu)
+      Dim item = menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().SingleOrDefault(Function(i) i.Text = text)
+      Assert.True(item IsNot Nothing, String.Join("|", menu.Items.OfType(Of System.Windows.Forms.ToolStripItem)().Select(Function(i) i.Text)))
+      Assert.True(item.Enabled)
+      item.PerformClick()
+    End Using
   End Sub
 
 End Class

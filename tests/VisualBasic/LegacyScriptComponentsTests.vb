@@ -43,4 +43,15 @@ Public Class LegacyScriptComponentsTests
     Assert.Empty(empty.RuntimeMessages(GH_RuntimeMessageLevel.Error))
   End Sub
 
+  <Fact>
+  Public Sub Sweep1WarnsWhenNoSectionCanBeUsed()
+    ' The only section refers to an object the host document does not hold.
+    Dim rail As New GH_Curve(New LineCurve(New Point3d(0, 0, 0), New Point3d(0, 0, 10)))
+    Dim sweep As IGH_Component = Solve(New Object() {rail}, New Object() {New GH_Curve(Guid.NewGuid())})
+    Dim warnings As String = String.Join("|", sweep.RuntimeMessages(GH_RuntimeMessageLevel.Warning))
+    Assert.Contains("Section curve geometry failed to load or is invalid", warnings)
+    Assert.Contains("Insufficient section curves could be constructed", warnings)
+    Assert.Empty(sweep.Params.Output(0).VolatileData.AllData(True))
+  End Sub
+
 End Class

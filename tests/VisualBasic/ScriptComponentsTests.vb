@@ -19,4 +19,27 @@ Public Class ScriptComponentsTests
     document.NewSolution(False)
     Assert.Equal(42, CInt(component.Params.Output(0).VolatileData.AllData(True).Single().ScriptVariable()))
   End Sub
+
+  <Fact>
+  Public Sub PythonComponentGivesNoResultForCodeThatFailsOrIsMissing()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim component As IGH_Component = TryCast(Grasshopper.Instances.ComponentServer.EmitObject(New Guid("{5A144BC3-1C2C-469e-A3A9-0C3C5B68C2C6}")), IGH_Component)
+    document.AddObject(component, False)
+    Dim code As Parameters.Param_String = DirectCast(component.Params.Input(0), Parameters.Param_String)
+    ' Code that raises, and code that never sets i: no result, and the solution goes on.
+    For Each text As String In {"i = 1 / 0", "j = 5"}
+      code.PersistentData.Clear()
+      code.PersistentData.Append(New GH_String(text))
+      code.ExpireSolution(False)
+      document.NewSolution(False)
+      Assert.Empty(component.Params.Output(0).VolatileData.AllData(True))
+      Assert.Empty(component.RuntimeMessages(GH_RuntimeMessageLevel.Error))
+    Next
+    ' No code at all: the input says so and nothing runs.
+    code.PersistentData.Clear()
+    code.ExpireSolution(False)
+    document.NewSolution(False)
+    Assert.Empty(component.Params.Output(0).VolatileData.AllData(True))
+    Assert.Contains("Input parameter C failed to collect data", code.RuntimeMessages(GH_RuntimeMessageLevel.Warning))
+  End Sub
 End Class

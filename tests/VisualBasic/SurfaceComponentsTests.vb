@@ -198,6 +198,19 @@ Public Class SurfaceComponentsTests
   End Sub
 
   <Fact>
+  Public Sub FourPointSurfaceJoinsTheCornersInTheirOrder()
+    ' Corners given round a 2 x 3 rectangle: the rulings join A with D and B with C (area 6, no
+    ' twist), and the surface ends at C.
+    Dim quad As IGH_Component = Solve("{C77A8B3B-C569-4d81-9B59-1C27299A1C45}", Pt(0, 0, 0), Pt(2, 0, 0), Pt(2, 3, 0), Pt(0, 3, 0))
+    Dim surface As Brep = CType(Values(quad, 0).Single(), Brep)
+    Assert.Equal(6.0, AreaMassProperties.Compute(surface).Area, 9)
+    Assert.Equal(New Point3d(2, 3, 0), surface.GetBoundingBox(True).Max)
+    ' Without the fourth corner: the triangle of the three.
+    Dim triangle As Brep = CType(Values(Solve("{C77A8B3B-C569-4d81-9B59-1C27299A1C45}", Pt(0, 0, 0), Pt(2, 0, 0), Pt(2, 3, 0)), 0).Single(), Brep)
+    Assert.Equal(3.0, AreaMassProperties.Compute(triangle).Area, 9)
+  End Sub
+
+  <Fact>
   Public Sub MeshSurfaceUVGivesOneQuadPerGridCell()
     ' A 4 x 2 plane surface with U Count 3 and V Count 2: 6 quads on a 4 x 3 grid of vertices.
     Dim srf As New GH_Surface(New PlaneSurface(Plane.WorldXY, New Interval(0, 4), New Interval(0, 2)))

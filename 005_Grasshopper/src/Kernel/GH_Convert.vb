@@ -710,6 +710,7 @@ Namespace Grasshopper.Kernel
       If TypeOf data Is Circle Then Return New GH_Circle(DirectCast(data, Circle))
       If TypeOf data Is Arc Then Return New GH_Arc(DirectCast(data, Arc))
       If TypeOf data Is Box Then Return New GH_Box(DirectCast(data, Box))
+      If TypeOf data Is BoundingBox Then Return New GH_Box(DirectCast(data, BoundingBox))
       If TypeOf data Is Rectangle3d Then Return New GH_Rectangle(DirectCast(data, Rectangle3d))
       If TypeOf data Is Polyline Then Return New GH_Curve(New PolylineCurve(DirectCast(data, Polyline)))
 

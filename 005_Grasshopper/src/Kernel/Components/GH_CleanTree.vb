@@ -623,8 +623,9 @@ Namespace Grasshopper.Kernel.Components
       output.MergeStructure(input)
 
       ' Paths are taken from input because each Graft call changes the paths of output.
+      ' Null items get a branch of their own unless S asks to strip them.
       For Each path As GH_Path In input.Paths
-        output.Graft(GH_GraftMode.None, path)
+        output.Graft(If(skip, GH_GraftMode.None, GH_GraftMode.GraftNullItems), path)
       Next
     End Sub
 

@@ -109,6 +109,11 @@ Namespace Grasshopper.Kernel
 #End Region
 
 #Region "menu"
+    Public Overrides Sub AppendAdditionalMenuItems(menu As ToolStripDropDown)
+      MyBase.AppendAdditionalMenuItems(menu)
+      Menu_AppendExpression(menu)
+    End Sub
+
     ''' <summary>
     ''' Appends the expression text box to a parameter menu.
     ''' </summary>

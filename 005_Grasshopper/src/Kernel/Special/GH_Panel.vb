@@ -27,7 +27,7 @@ Namespace Grasshopper.Kernel.Special
     End Enum
 
     Private m_text As String = String.Empty
-    Private ReadOnly m_properties As New GH_PanelProperties()
+    Private m_properties As New GH_PanelProperties()
 
     Public Sub New()
       MyBase.New(New GH_InstanceDescription("Panel", String.Empty, "A panel for custom notes and text values", "Params", "Input"))
@@ -63,10 +63,13 @@ Namespace Grasshopper.Kernel.Special
     ''' <summary>
     ''' Gets the display and stream settings of the panel.
     ''' </summary>
-    Public ReadOnly Property Properties As GH_PanelProperties
+    Public Property Properties As GH_PanelProperties
       Get
         Return m_properties
       End Get
+      Set(value As GH_PanelProperties)
+        m_properties = New GH_PanelProperties(value)
+      End Set
     End Property
 
     ''' <summary>
@@ -213,11 +216,15 @@ Namespace Grasshopper.Kernel.Special
 
     Public Overrides Function RespondToMouseDoubleClick(sender As GH_Canvas, e As GH_CanvasMouseEvent) As GH_ObjectResponse
       If e.Button <> MouseButtons.Left OrElse Owner.SourceCount > 0 Then Return MyBase.RespondToMouseDoubleClick(sender, e)
-      Using editor As New Form() With {.Text = "Panel", .Width = 400, .Height = 300}
-        Dim box As New TextBox() With {.Multiline = True, .Dock = DockStyle.Fill, .Text = Owner.UserText, .ScrollBars = ScrollBars.Both}
-        editor.Controls.Add(box)
-        editor.ShowDialog(sender)
-        If box.Text <> Owner.UserText Then Owner.SetUserText(box.Text)
+      Using editor As New GH_PanelEditor()
+        editor.PanelEditor.PanelProperties = Owner.Properties
+        editor.PanelEditor.PanelContent = Owner.UserText
+        If editor.ShowDialog(sender) = DialogResult.OK Then
+          Owner.Properties = editor.PanelEditor.PanelProperties
+          ExpireLayout()
+          If editor.PanelEditor.PanelContent <> Owner.UserText Then Owner.SetUserText(editor.PanelEditor.PanelContent)
+          sender.Refresh()
+        End If
       End Using
       Return GH_ObjectResponse.Handled
     End Function

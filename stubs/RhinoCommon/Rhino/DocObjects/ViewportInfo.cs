@@ -281,7 +281,9 @@ namespace Rhino.DocObjects
       var w2c = WorldToCamera();
       var min = cameraCoordinateBoundingBox.Min; var max = cameraCoordinateBoundingBox.Max;
       double cx = 0.5 * (min.X + max.X), cy = 0.5 * (min.Y + max.Y);
-      double hw = 0.5 * (max.X - min.X) * border, hh = 0.5 * (max.Y - min.Y) * border;
+      // A border above 1 enlarges the frame by that factor; a smaller one leaves it tight.
+      double scale = border > 1.0 ? border : 1.0;
+      double hw = 0.5 * (max.X - min.X) * scale, hh = 0.5 * (max.Y - min.Y) * scale;
       double aspect = FrustumAspect > 0 ? FrustumAspect : 1;
       if (hw / hh < aspect) hw = hh * aspect; else hh = hw / aspect;
       m_location = m_location + CameraX * cx + CameraY * cy;

@@ -16,8 +16,24 @@ namespace Rhino.Geometry
     public Collections.NurbsSurfaceKnotList KnotsV => new Collections.NurbsSurfaceKnotList(this, 1);
 
     NurbsSurface() { }
-    /// <summary>Ruled surfaces between curves are not modelled: null.</summary>
-    public static NurbsSurface CreateRuledSurface(Curve curveA, Curve curveB) { return null; }
+    /// <summary>
+    /// The ruled surface between two curves of the same structure (order, control point count and
+    /// relative knot spacing, as two lines have): u follows the curves, v runs straight from A (0)
+    /// to B (1). Other pairs are not modelled: null.
+    /// </summary>
+    public static NurbsSurface CreateRuledSurface(Curve curveA, Curve curveB)
+    {
+      NurbsCurve a = curveA?.ToNurbsCurve(), b = curveB?.ToNurbsCurve();
+      if (a == null || b == null || a.m_order != b.m_order || a.m_cv.Length != b.m_cv.Length) return null;
+      Interval da = a.Domain, db = b.Domain;
+      for (int i = 0; i < a.m_knots.Length; i++)
+        if (Math.Abs(da.NormalizedParameterAt(a.m_knots[i]) - db.NormalizedParameterAt(b.m_knots[i])) > 1e-12) return null;
+      var s = new NurbsSurface { m_order_u = a.m_order, m_order_v = 2, m_cv = new Point4d[a.m_cv.Length, 2] };
+      s.m_knots_u = (double[])a.m_knots.Clone();
+      s.m_knots_v = new double[] { 0, 1 };
+      for (int i = 0; i < a.m_cv.Length; i++) { s.m_cv[i, 0] = a.m_cv[i]; s.m_cv[i, 1] = b.m_cv[i]; }
+      return s;
+    }
     public static NurbsSurface Create(int dimension, bool isRational, int order0, int order1, int controlPointCount0, int controlPointCount1)
     {
       if (order0 < 2 || order1 < 2 || controlPointCount0 < order0 || controlPointCount1 < order1) return null;

@@ -63,10 +63,20 @@ namespace Rhino.Render
     }
     public virtual TextureEvaluator CreateEvaluator(TextureEvaluatorFlags evaluatorFlags)
     {
+      // A single-colour texture gives its colour everywhere.
+      if (TypeId == ContentUuids.SingleColorTextureType)
+        return new ColorTextureEvaluator(evaluatorFlags, Fields.TryGetValue("color-one", out Display.Color4f colour) ? colour : Display.Color4f.Black);
       var file = Filename;
       if (string.IsNullOrEmpty(file) || !System.IO.File.Exists(file)) return null;
       try { return new ImageTextureEvaluator(evaluatorFlags, new System.Drawing.Bitmap(file)); }
       catch (Exception) { return null; }
+    }
+
+    sealed class ColorTextureEvaluator : TextureEvaluator
+    {
+      readonly Display.Color4f m_colour;
+      public ColorTextureEvaluator(TextureEvaluatorFlags flags, Display.Color4f colour) : base(flags) { m_colour = colour; }
+      public override Display.Color4f GetColor(Geometry.Point3d uvw, Geometry.Vector3d duvwdx, Geometry.Vector3d duvwdy) { return m_colour; }
     }
 
     sealed class ImageTextureEvaluator : TextureEvaluator

@@ -89,7 +89,7 @@ Namespace Grasshopper.GUI.Canvas.Interaction
       SplitObjects()
       sender.Refresh()
 
-      Return GH_ObjectResponse.Handled
+      Return GH_ObjectResponse.Ignore
     End Function
     Public Overrides Function RespondToMouseUp(sender As GH_Canvas, e As GH_CanvasMouseEvent) As GH_ObjectResponse
       'Don't record an event if the mouse hasn't been moved.
@@ -110,7 +110,7 @@ Namespace Grasshopper.GUI.Canvas.Interaction
         Case Keys.Menu
           ' Held keys repeat KeyDown, so the flag lets one press toggle the axis only once. KeyUp
           ' clears it again.
-          If m_altDown Then Return GH_ObjectResponse.Handled
+          If m_altDown Then Return GH_ObjectResponse.Ignore
           m_altDown = True
 
           If m_mode = SplitMode.Horizontal Then
@@ -122,7 +122,7 @@ Namespace Grasshopper.GUI.Canvas.Interaction
           ' Splitting again from the starting pivots undoes the offset along the old axis.
           SplitObjects()
           sender.Invalidate()
-          Return GH_ObjectResponse.Handled
+          Return GH_ObjectResponse.Ignore
 
       End Select
 
@@ -132,7 +132,7 @@ Namespace Grasshopper.GUI.Canvas.Interaction
     Public Overrides Function RespondToKeyUp(sender As GH_Canvas, e As KeyEventArgs) As GH_ObjectResponse
       If e.KeyCode = Keys.Menu Then
         m_altDown = False
-        Return GH_ObjectResponse.Handled
+        Return GH_ObjectResponse.Ignore
       End If
 
       Return MyBase.RespondToKeyUp(sender, e)

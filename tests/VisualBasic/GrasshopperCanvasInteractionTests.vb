@@ -1,0 +1,86 @@
+Imports System.Drawing
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports Grasshopper.GUI
+Imports Grasshopper.GUI.Canvas
+Imports Grasshopper.GUI.Canvas.Interaction
+Imports Grasshopper.Kernel
+Imports Grasshopper.Kernel.Special
+Imports Rhino.Geometry
+
+''' <summary>
+''' Canvas interactions of the editor (part 005) that go on over several mouse events: the sketch
+''' the canvas toolbar's sketch button starts, and the split that drags the objects on one side of
+''' the mouse-down point.
+''' </summary>
+Public Class GrasshopperCanvasInteractionTests
+
+  ''' <summary>Sends a left-button mouse event to the canvas at a point in canvas units.</summary>
+  Private Shared Sub Mouse(ByVal canvas As GH_Canvas, ByVal handler As String, ByVal at As PointF)
+    Dim p As PointF = canvas.Viewport.ProjectPoint(at)
+    Dim clicks As Integer = If(handler = "OnMouseMove", 0, 1)
+    GetType(Control).GetMethod(handler, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(canvas, {New MouseEventArgs(MouseButtons.Left, clicks, CInt(p.X), CInt(p.Y), 0)})
+  End Sub
+
+  <Fact>
+  Public Sub SketchButtonThenADragOnTheCanvasAddsOneSketchThatUndoRemoves()
+    Dim ed As GH_DocumentEditor = GrasshopperEditorMenuTests.Editor()
+    GrasshopperEditorMenuTests.Click(ed, "mnuNewDocument")
+    Dim canvas As GH_Canvas = GrasshopperEditorMenuTests.Canvas
+    Dim doc As GH_Document = canvas.Document
+    Dim button As ToolStripItem = DirectCast(GetType(GH_DocumentEditor).GetProperty("SketchButton", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(ed), ToolStripItem)
+    button.PerformClick()
+    Assert.False(button.Enabled)
+
+    Dim stroke As PointF() = {New PointF(100, 100), New PointF(140, 120), New PointF(180, 110), New PointF(220, 150)}
+    Mouse(canvas, "OnMouseDown", stroke(0))
+    For i As Integer = 1 To stroke.Length - 1
+      Mouse(canvas, "OnMouseMove", stroke(i))
+    Next
+    Mouse(canvas, "OnMouseUp", stroke(stroke.Length - 1))
+    Application.DoEvents()
+
+    ' One sketch holding the stroke (within the pixel rounding of the events), the sketch ended
+    ' and its button enabled again.
+    Dim mark As Polyline = doc.Objects.OfType(Of GH_Markup)().Single().Marks.Single()
+    Assert.Equal(stroke.Length, mark.Count)
+    For i As Integer = 0 To stroke.Length - 1
+      Assert.InRange(mark(i).DistanceTo(New Point3d(stroke(i).X, stroke(i).Y, 0)), 0.0, 1.5)
+    Next
+    Assert.Null(canvas.ActiveInteraction)
+    Assert.True(button.Enabled)
+
+    GrasshopperEditorMenuTests.Click(ed, "mnuUndo")
+    Assert.Empty(doc.Objects.OfType(Of GH_Markup)())
+  End Sub
+
+  <Fact>
+  Public Sub SplitDragsTheObjectsPastTheMouseDownPointOverSeveralMovesAndUndoPutsThemBack()
+    Dim ed As GH_DocumentEditor = GrasshopperEditorMenuTests.Editor()
+    Dim p As IGH_Param() = GrasshopperEditorMenuTests.NewChain(ed)
+    Dim canvas As GH_Canvas = GrasshopperEditorMenuTests.Canvas
+    Dim before As PointF() = p.Select(Function(o) o.Attributes.Pivot).ToArray()
+
+    ' Nothing in the editor starts a split: it is started at a mouse down between the first and
+    ' the second object, as the canvas starts its interactions.
+    Dim down As PointF = canvas.Viewport.ProjectPoint(New PointF(160, 300))
+    canvas.ActiveInteraction = New GH_SplitInteraction(canvas, New GH_CanvasMouseEvent(canvas.Viewport, New MouseEventArgs(MouseButtons.Left, 1, CInt(down.X), CInt(down.Y), 0)))
+    For Each x As Single In {170, 180, 190, 200}
+      Mouse(canvas, "OnMouseMove", New PointF(x, 300))
+    Next
+    Assert.IsType(Of GH_SplitInteraction)(canvas.ActiveInteraction)
+    Mouse(canvas, "OnMouseUp", New PointF(200, 300))
+    Assert.Null(canvas.ActiveInteraction)
+
+    ' The objects right of the mouse-down point moved by the whole drag; the one left of it stayed.
+    Assert.Equal(before(0), p(0).Attributes.Pivot)
+    For i As Integer = 1 To 2
+      Assert.InRange(p(i).Attributes.Pivot.X - before(i).X, 38.0F, 42.0F)
+      Assert.Equal(before(i).Y, p(i).Attributes.Pivot.Y)
+    Next
+
+    GrasshopperEditorMenuTests.Click(ed, "mnuUndo")
+    Assert.Equal(before, p.Select(Function(o) o.Attributes.Pivot).ToArray())
+  End Sub
+
+End Class
