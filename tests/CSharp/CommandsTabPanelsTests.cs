@@ -120,10 +120,22 @@ namespace Tests
         var path = WriteRui(NewFolder(), alias, out var id);
         Assert.NotNull(ToolBarFileController.LinkToFile(path));
         File.WriteAllText(path, File.ReadAllText(path).Replace("_Circle", "_Arc"));
-        s.Run("TestHotToolbars");
-        Assert.Contains("Reloaded " + path + "!", s.Text);
-        Assert.True(RuiCache.GlobalInstance.TryGetRuiFile(id, out var file));
-        Assert.Equal(new[] { "_Line", "_Arc" }, file.Macros.Select(m => m.Script));
+        try
+        {
+          s.Run("TestHotToolbars");
+          Assert.Contains("Reloaded " + path + "!", s.Text);
+          Assert.True(RuiCache.GlobalInstance.TryGetRuiFile(id, out var file));
+          Assert.Equal(new[] { "_Line", "_Arc" }, file.Macros.Select(m => m.Script));
+        }
+        finally
+        {
+          // The command's watchers live on; later tests write toolbar files, whose change events
+          // would reload them into the cache from the watcher's thread.
+          var watchers = (System.Collections.Generic.List<FileSystemWatcher>)typeof(Commands.Commands.TabPanels.TestHotToolbarsCommand)
+            .GetProperty("Watchers", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).GetValue(null);
+          watchers.ForEach(w => w.Dispose());
+          watchers.Clear();
+        }
       }
     }
     [Fact]

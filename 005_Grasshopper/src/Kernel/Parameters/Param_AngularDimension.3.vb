@@ -70,7 +70,7 @@ Namespace Grasshopper.Kernel.Parameters
         End Sub
 
         Protected Overrides Function PreferredCast(ByVal data As Object) As GH_AngularDimension
-            If TypeOf data Is GH_AngularDimension Then
+            If TypeOf data Is AngularDimension Then
                 Return New GH_AngularDimension(CType(data, Rhino.Geometry.AngularDimension))
             End If
 

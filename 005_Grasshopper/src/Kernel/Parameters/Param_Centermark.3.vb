@@ -69,7 +69,7 @@ Namespace Grasshopper.Kernel.Parameters
         End Sub
 
         Protected Overrides Function PreferredCast(ByVal data As Object) As GH_Centermark
-            If TypeOf data Is GH_Centermark Then
+            If TypeOf data Is Centermark Then
                 Return New GH_Centermark(CType(data, Rhino.Geometry.Centermark))
             End If
 

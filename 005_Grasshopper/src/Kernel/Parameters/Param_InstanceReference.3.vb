@@ -62,7 +62,7 @@ Namespace Grasshopper.Kernel.Parameters
         End Function
 
         Protected Overrides Function PreferredCast(ByVal data As Object) As GH_InstanceReference
-            If TypeOf data Is GH_InstanceReference Then
+            If TypeOf data Is InstanceReferenceGeometry Then
                 Return New GH_InstanceReference(CType(data, Rhino.Geometry.InstanceReferenceGeometry))
             End If
 

@@ -69,7 +69,7 @@ Namespace Grasshopper.Kernel.Parameters
         End Sub
 
         Protected Overrides Function PreferredCast(ByVal data As Object) As GH_Leader
-            If TypeOf data Is GH_Leader Then
+            If TypeOf data Is Leader Then
                 Return New GH_Leader(CType(data, Rhino.Geometry.Leader))
             End If
 

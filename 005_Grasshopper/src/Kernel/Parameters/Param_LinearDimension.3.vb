@@ -69,7 +69,7 @@ Namespace Grasshopper.Kernel.Parameters
         End Sub
 
         Protected Overrides Function PreferredCast(ByVal data As Object) As GH_LinearDimension
-            If TypeOf data Is GH_LinearDimension Then
+            If TypeOf data Is LinearDimension Then
                 Return New GH_LinearDimension(CType(data, Rhino.Geometry.LinearDimension))
             End If
 
