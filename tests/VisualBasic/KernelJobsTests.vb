@@ -63,10 +63,6 @@ Public Class KernelJobsTests
     Return String.Join("|", parts)
   End Function
 
-  Friend Shared Function Messages(ByVal obj As IGH_ActiveObject, ByVal level As GH_RuntimeMessageLevel) As String
-    Return String.Join("|", obj.RuntimeMessages(level))
-  End Function
-
   Private Shared Sub Wire(ByVal target As IGH_Param, ByVal source As IGH_Param)
     target.RemoveAllSources()
     target.AddSource(source)
@@ -162,12 +158,12 @@ Public Class KernelJobsTests
     Wire(match.Params.Input(1), source)
     Resolve(document)
     Assert.Equal("0;0=1,2|0;2=3,4,5,6|1;0=7", Spec(clean.Params.Output(0).VolatileData))
-    Assert.Contains("Depth has to be a positive integer", Messages(trim, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("Depth has to be a positive integer", KernelTests.Messages(trim, GH_RuntimeMessageLevel.Error))
     Assert.Equal("", Spec(shift.Params.Output(0).VolatileData))
-    Assert.Contains("Path {0:0} was shifted out of existence", Messages(shift, GH_RuntimeMessageLevel.Error))
-    Assert.Contains("All paths may only differ at a single locus", Messages(flip, GH_RuntimeMessageLevel.Error))
-    Assert.Contains("Flattened tree has more items than guide tree.", Messages(unflatten, GH_RuntimeMessageLevel.Error))
-    Assert.Contains("Input trees must have equal number of paths", Messages(match, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("Path {0:0} was shifted out of existence", KernelTests.Messages(shift, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("All paths may only differ at a single locus", KernelTests.Messages(flip, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("Flattened tree has more items than guide tree.", KernelTests.Messages(unflatten, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("Input trees must have equal number of paths", KernelTests.Messages(match, GH_RuntimeMessageLevel.Error))
   End Sub
 
   <Fact>
@@ -206,13 +202,13 @@ Public Class KernelJobsTests
     Assert.Equal("1;0=d", Spec(split.Params.Output(1).VolatileData))
     Assert.Equal("0;0=a,b|0;1=c|7=d", Spec(replace.Params.Output(0).VolatileData))
     Assert.Equal("{0:0}", extract.Params.Output(0).VolatileData.AllData(True).Single().ToString())
-    Assert.Contains("There are fewer outputs than paths in the tree.", Messages(extract, GH_RuntimeMessageLevel.Warning))
+    Assert.Contains("There are fewer outputs than paths in the tree.", KernelTests.Messages(extract, GH_RuntimeMessageLevel.Warning))
 
     ' A mask that does not parse is an error and gives no comparison.
     mask.PersistentData.Clear()
     mask.PersistentData.Append(New GH_String("{0;"))
     Resolve(document)
-    Assert.NotEmpty(Messages(compare, GH_RuntimeMessageLevel.Error))
+    Assert.NotEmpty(KernelTests.Messages(compare, GH_RuntimeMessageLevel.Error))
     Assert.True(compare.Params.Output(0).VolatileData.AllData(True).Count() = 0)
   End Sub
 
@@ -309,7 +305,7 @@ Public Class KernelJobsTests
     Assert.Equal(Color.FromArgb(255, 0, 0).ToArgb(), DirectCast(colours.VolatileData.AllData(True).Single(), GH_Colour).Value.ToArgb())
     ' Each param reports the items it could not read.
     For Each param As IGH_Param In New IGH_Param() {integers, points, booleans}
-      Assert.Contains("Data conversion failed from Text to", Messages(param, GH_RuntimeMessageLevel.Error))
+      Assert.Contains("Data conversion failed from Text to", KernelTests.Messages(param, GH_RuntimeMessageLevel.Error))
     Next
 
     ' Params convert what other params give them.
@@ -373,9 +369,9 @@ Public Class KernelJobsTests
     list.ListItems.Add(New GH_ValueListItem("Bad", "2*"))
     list.SelectItem(4)
     Resolve(document)
-    Assert.NotEmpty(Messages(slider, GH_RuntimeMessageLevel.Error))
-    Assert.Contains("could not be evaluated", Messages(button, GH_RuntimeMessageLevel.Error))
-    Assert.Contains("The expression of item 'Bad' could not be evaluated", Messages(list, GH_RuntimeMessageLevel.Error))
+    Assert.NotEmpty(KernelTests.Messages(slider, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("could not be evaluated", KernelTests.Messages(button, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("The expression of item 'Bad' could not be evaluated", KernelTests.Messages(list, GH_RuntimeMessageLevel.Error))
   End Sub
 
   <Fact>
@@ -458,7 +454,7 @@ Public Class KernelJobsTests
     ' Too short an interval is raised to 10 with an error; deleted targets are cleaned away.
     timer.Interval = 5
     Assert.Equal(10, timer.Interval)
-    Assert.Contains("Interval cannot be less than 10 milliseconds", Messages(timer, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("Interval cannot be less than 10 milliseconds", KernelTests.Messages(timer, GH_RuntimeMessageLevel.Error))
     document.RemoveObject(source, False)
     timer.CleanTargetList()
     Assert.Equal(0, timer.TargetCount)
@@ -481,7 +477,7 @@ Public Class KernelJobsTests
 
     ' A broken expression is an error; the menu recorded the old one for undo.
     TypeExpression(numbers, "sqrt(x")
-    Assert.Contains("Expression generated an error", Messages(numbers, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("Expression generated an error", KernelTests.Messages(numbers, GH_RuntimeMessageLevel.Error))
     document.UndoServer.PerformUndo()
     Resolve(document)
     Assert.Equal("0=3,5,7", Spec(numbers.VolatileData))
@@ -589,7 +585,7 @@ Public Class KernelJobsTests
       name.PersistentData.Clear()
       name.PersistentData.Append(New GH_String(file & ".missing"))
       Resolve(document)
-      Assert.Contains("File content parsing failed", Messages(reader, GH_RuntimeMessageLevel.Error))
+      Assert.Contains("File content parsing failed", KernelTests.Messages(reader, GH_RuntimeMessageLevel.Error))
     Finally
       document.RemoveObject(reader, False)
       If IO.File.Exists(file) Then IO.File.Delete(file)
@@ -753,7 +749,7 @@ Public Class KernelJobsHostTests
     Dim baked As Rhino.DocObjects.RhinoObject = host.Objects.Find(ids.Single())
     Assert.Equal(Color.FromArgb(255, 200, 0, 0).ToArgb(), baked.RenderMaterial.ToMaterial(Rhino.Render.RenderTexture.TextureGeneration.Skip).DiffuseColor.ToArgb())
     ' A density below one is raised to one, with a warning.
-    Assert.Contains("The Density of a curvature graph must be larger than zero.", KernelJobsTests.Messages(graph, GH_RuntimeMessageLevel.Warning))
+    Assert.Contains("The Density of a curvature graph must be larger than zero.", KernelTests.Messages(graph, GH_RuntimeMessageLevel.Warning))
   End Sub
 
   <Fact>

@@ -39,7 +39,7 @@ Public Class KernelTests
     Return result.ToArray()
   End Function
 
-  Private Shared Function Messages(ByVal obj As IGH_ActiveObject, ByVal level As GH_RuntimeMessageLevel) As String
+  Friend Shared Function Messages(ByVal obj As IGH_ActiveObject, ByVal level As GH_RuntimeMessageLevel) As String
     Return String.Join("|", obj.RuntimeMessages(level))
   End Function
 

@@ -75,10 +75,6 @@ Public Class VectorComponentsTests
     Assert.Contains("at least 2 particles", String.Join("|", lone.RuntimeMessages(GH_RuntimeMessageLevel.Error)))
   End Sub
 
-  Private Shared Function Messages(ByVal component As IGH_Component, ByVal level As GH_RuntimeMessageLevel) As String
-    Return String.Join("|", component.RuntimeMessages(level))
-  End Function
-
   <Fact>
   Public Sub ClosestPointsAreFoundAndPointsSortedAlongACurve()
     ' The two cloud points nearest to the origin, nearest first, with their cloud indices.
@@ -89,7 +85,7 @@ Public Class VectorComponentsTests
     Assert.Equal(New Object() {1.0, 2.0}, Values(cp, 2).ToArray())
     Dim none As IGH_Component = Solve("{446014C4-C11C-45a7-8839-C45DC60950D6}", Point3d.Origin, CObj(cloud), 0)
     Assert.Empty(Values(none, 0))
-    Assert.Contains("Count must be a positive integer", Messages(none, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("Count must be a positive integer", KernelTests.Messages(none, GH_RuntimeMessageLevel.Error))
 
     ' Sorted from the curve's start: this line runs from x = 10 back to x = 0.
     Dim pts As Object() = {New Point3d(1, 1, 0), New Point3d(8, -1, 0), New Point3d(4, 0, 0)}
@@ -154,24 +150,24 @@ Public Class VectorComponentsTests
   <Fact>
   Public Sub BadPointAndGridInputsAreReported()
     Dim rnd As IGH_Component = Solve("{DFA49FFC-EA8D-4865-B065-73D1B4765DD4}", Nothing, 1, 1.5)
-    Assert.Contains("Count must be 2 or higher", Messages(rnd, GH_RuntimeMessageLevel.Warning))
-    Assert.Contains("Spread must be a value between 0.0 and 1.0", Messages(rnd, GH_RuntimeMessageLevel.Warning))
+    Assert.Contains("Count must be 2 or higher", KernelTests.Messages(rnd, GH_RuntimeMessageLevel.Warning))
+    Assert.Contains("Spread must be a value between 0.0 and 1.0", KernelTests.Messages(rnd, GH_RuntimeMessageLevel.Warning))
     Assert.Equal(2, Values(rnd, 0).Count)
 
     Dim pop As IGH_Component = Solve("{1C7910B5-F4D0-470a-B956-7EA8564C728A}", Nothing, -1)
-    Assert.Contains("Count must be a positive value", Messages(pop, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("Count must be a positive value", KernelTests.Messages(pop, GH_RuntimeMessageLevel.Error))
 
     Dim ff As IGH_Component = Solve("{F08233F1-9772-4514-8965-BDE4948503DF}", New Point3d(1, 2, 3), 4)
-    Assert.Contains("Could not convert guide to a curve, brep or mesh", Messages(ff, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("Could not convert guide to a curve, brep or mesh", KernelTests.Messages(ff, GH_RuntimeMessageLevel.Error))
     ff = Solve("{F08233F1-9772-4514-8965-BDE4948503DF}", New LineCurve(Point3d.Origin, New Point3d(1, 0, 0)), 1)
-    Assert.Contains("at least 2 particles", Messages(ff, GH_RuntimeMessageLevel.Error))
+    Assert.Contains("at least 2 particles", KernelTests.Messages(ff, GH_RuntimeMessageLevel.Error))
 
     ' Cloud Display wants a positive size and a colour for each point (or one for all).
     Dim two As Object() = {Point3d.Origin, New Point3d(1, 0, 0)}
     Dim cloud As IGH_Component = Solve("{059B72B0-9BB3-4542-A805-2DCD27493164}", CObj(two), Color.Red, 0.0)
-    Assert.Contains("Size must be a positive number", Messages(cloud, GH_RuntimeMessageLevel.Warning))
+    Assert.Contains("Size must be a positive number", KernelTests.Messages(cloud, GH_RuntimeMessageLevel.Warning))
     cloud = Solve("{059B72B0-9BB3-4542-A805-2DCD27493164}", CObj(two), CObj(New Object() {Color.Red, Color.Green, Color.Blue}), 1.0)
-    Assert.Contains("equal amounts of colours and points", Messages(cloud, GH_RuntimeMessageLevel.Warning))
+    Assert.Contains("equal amounts of colours and points", KernelTests.Messages(cloud, GH_RuntimeMessageLevel.Warning))
     cloud = Solve("{059B72B0-9BB3-4542-A805-2DCD27493164}", CObj(two), Color.Red, 1.0)
     Assert.Empty(cloud.RuntimeMessages(GH_RuntimeMessageLevel.Warning))
   End Sub
