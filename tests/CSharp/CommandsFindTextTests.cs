@@ -29,6 +29,26 @@ namespace Tests
     }
 
     [Fact]
+    public void TypedTextsStayApartAndFindTextFindsAndReplacesInEach()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // Text keeps one text entity across its runs: each added text is the document's own copy.
+        s.Run("-Text Hello 0,0,0");
+        s.Run("-Text HelloWorld 0,5,0");
+        s.Run("-Text abc 0,10,0");
+        Assert.Equal(new[] { "Hello", "HelloWorld", "abc" }, s.Doc.Objects.OfType<TextObject>().Select(t => t.TextGeometry.PlainText));
+
+        s.Run("-FindText Find=Hello Replace=Bye ReplaceAll \"\"");
+        Assert.Equal(new[] { "Bye", "ByeWorld", "abc" }, s.Doc.Objects.OfType<TextObject>().Select(t => t.TextGeometry.PlainText));
+
+        s.Run("-FindText Find=World SelectAll \"\"");
+        Assert.Contains("Found 1 occurrences.", s.Text);
+        Assert.Equal("ByeWorld", ((TextObject)Assert.Single(s.Doc.Objects.GetSelectedObjects(false, false))).TextGeometry.PlainText);
+      }
+    }
+
+    [Fact]
     public void FindTextSelectAllSelectsWholeWordMatchesOnly()
     {
       using (var s = new CommandsTests.Session())

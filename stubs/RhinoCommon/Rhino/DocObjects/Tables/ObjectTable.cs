@@ -42,10 +42,11 @@ namespace Rhino.DocObjects.Tables
 
     // ---- adding
     public Guid Add(GeometryBase geometry) { return Add(geometry, null); }
+    /// <summary>The document's object holds a duplicate of the geometry, not the caller's object.</summary>
     public Guid Add(GeometryBase geometry, ObjectAttributes attributes)
     {
       if (geometry == null || !geometry.IsValid) return Guid.Empty;
-      var obj = RhinoObject.Create(geometry);
+      var obj = RhinoObject.Create(geometry.Duplicate());
       return AddRhinoObject(obj, attributes);
     }
     /// <summary>Adds the geometry with the history record (reference: a reference object, kept as any other).</summary>
