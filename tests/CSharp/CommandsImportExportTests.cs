@@ -56,6 +56,30 @@ namespace Tests
     }
 
     [Fact]
+    public void ExportWritesTheTypedTextAndDotToAModelFileThatReadsBack()
+    {
+      var folder = NewFolder();
+      try
+      {
+        using (var s = new CommandsTests.Session())
+        {
+          // The text dialog (cancelled) gives the command's text a style of its own, written with the text.
+          s.Run("Text");
+          s.Run("-Text abc 0,0,0");
+          s.Run("-Dot Hello 1,1,0");
+          var path = Path.Combine(folder, "texts.3dm");
+          s.Run("Export " + path);
+          Assert.Contains("Command Export: Success", s.Text);
+
+          var geometry = Rhino.FileIO.File3dm.Read(path).Objects.Select(o => o.Geometry).ToList();
+          Assert.Equal("abc", Assert.Single(geometry.OfType<TextEntity>()).PlainText);
+          Assert.Equal("Hello", Assert.Single(geometry.OfType<TextDot>()).Text);
+        }
+      }
+      finally { Directory.Delete(folder, true); }
+    }
+
+    [Fact]
     public void ExportObjZUpWritesTheModelZAxisAsTheFileYAxis()
     {
       var folder = NewFolder();

@@ -14,7 +14,9 @@ namespace Rhino.DocObjects
     protected ModelComponent() { }
 
     public abstract ModelComponentType ComponentType { get; }
-    /// <summary>The document whose table holds the component; null while it is free.</summary>
+    /// <summary>The document whose table holds the component; null while it is free. Not written with the component
+    /// (an annotation's own style is written with its geometry).</summary>
+    [field: NonSerialized]
     public RhinoDoc Document { get; internal set; }
 
     System.Collections.Generic.Dictionary<string, string> m_user_strings;
