@@ -46,7 +46,8 @@ namespace Host
       return ok;
     }
 
-    /// <summary>Loads each assembly of the folder that is built against the host API.</summary>
+    /// <summary>Loads each assembly of the folder that is built against the host API or holds a plug-in class
+    /// (one may reach the API only through its base class in another assembly).</summary>
     public void LoadFolder(string folder, TextWriter log)
     {
       var files = Directory.GetFiles(folder, "*.dll").Concat(Directory.GetFiles(folder, "*.rhp"))
@@ -60,7 +61,8 @@ namespace Host
         {
           var refs = AssemblyName.GetAssemblyName(file);
           assembly = Assembly.LoadFrom(file);
-          if (!assembly.GetReferencedAssemblies().Any(r => r.Name == "RhinoCommon" || r.Name == "Rhino_DotNET"))
+          if (!assembly.GetReferencedAssemblies().Any(r => r.Name == "RhinoCommon" || r.Name == "Rhino_DotNET")
+              && !ExportedTypes(assembly).Any(t => IsCreatable(t, typeof(Rhino.PlugIns.PlugIn)) || IsCreatable(t, typeof(RMA.Rhino.MRhinoPlugIn))))
             continue;
         }
         catch (Exception) { continue; }

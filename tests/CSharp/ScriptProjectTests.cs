@@ -28,28 +28,37 @@ namespace Tests
       new Host.CommandRegistry().LoadAssembly(typeof(Rhino3DPlugIn).Assembly, TextWriter.Null);
       var dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-project-" + Guid.NewGuid().ToString("N"))).FullName;
       File.WriteAllText(Path.Combine(dir, "AddPoint.cs"), "// #! csharp\nRhino.RhinoDoc.ActiveDoc.Objects.AddPoint(1, 2, 3);\n");
+      File.WriteAllText(Path.Combine(dir, "AddLine.py"), "#! python 3\nimport Rhino\nRhino.RhinoDoc.ActiveDoc.Objects.AddLine(Rhino.Geometry.Point3d(0, 0, 0), Rhino.Geometry.Point3d(4, 0, 0))\n");
       var target = Rhino3DProject.CreateBuildTarget(8);
       var settings = new Rhino3DProjectSettings(target) { BuildPath = new Uri(Path.Combine(dir, "build") + "/") };
       var project = new Rhino3DProject(new Rhino.Runtime.Code.Platform.Host("Rhino3D", new Version(8, 11)), Guid.NewGuid(), settings);
       project.Identity.Name = "Points";
       project.Add(new Rhino3DCommand(Rhino3DCommandKind.Normal, new Uri(Path.Combine(dir, "AddPoint.cs"))));
+      project.Add(new Rhino3DCommand(Rhino3DCommandKind.Normal, new Uri(Path.Combine(dir, "AddLine.py"))));
 
       // The project as its file holds it.
       var read = JsonStream.Read<Rhino3DProject>(JsonStream.Write(project));
       Assert.Equal(project.Id, read.Id);
-      Assert.Equal("AddPoint", Assert.Single(read.GetCommands()).CommandName);
+      Assert.Equal(new[] { "AddPoint", "AddLine" }, read.GetCommands().Select(c => c.CommandName));
 
       read.Package(read.Host, target, new Progress<ProgressReport>());
 
       string buildPath = Path.Combine(dir, "build", target.Slug);
       Assert.True(File.Exists(Path.Combine(buildPath, "points-" + project.Identity.Version + "-" + target.Slug + ".yak")));
-      // The plug-in carries its scripts: it runs without the project's files.
+      // The plug-in carries its scripts: it runs without the project's files. The host loads it from its
+      // plug-in folder, though it reaches the host's API only through its base classes.
       File.Delete(Path.Combine(dir, "AddPoint.cs"));
+      File.Delete(Path.Combine(dir, "AddLine.py"));
+      var folder = Directory.CreateDirectory(Path.Combine(dir, "host")).FullName;
+      File.Copy(Path.Combine(buildPath, "Points.rhp"), Path.Combine(folder, "Points.rhp"));
       var registry = new Host.CommandRegistry();
-      registry.LoadAssembly(Assembly.LoadFrom(Path.Combine(buildPath, "Points.rhp")), TextWriter.Null);
-      int count = Rhino.RhinoDoc.ActiveDoc.Objects.Count;
+      registry.LoadFolder(folder, TextWriter.Null);
+      var objects = Rhino.RhinoDoc.ActiveDoc.Objects;
+      int count = objects.Count;
       Assert.Equal("Success", registry.RunCommand("AddPoint"));
-      Assert.Equal(count + 1, Rhino.RhinoDoc.ActiveDoc.Objects.Count);
+      Assert.Equal("Success", registry.RunCommand("AddLine"));
+      Assert.Equal(count + 2, objects.Count);
+      Assert.Equal(4.0, objects.OfType<Rhino.DocObjects.CurveObject>().Last().CurveGeometry.GetLength(), 9);
     }
 
     static Rhino3DProject NewProject(string dir, string name)
