@@ -117,5 +117,55 @@ namespace Tests
         }
       }
     }
+
+    [Fact]
+    public void OptionsShowsTheRegisteredPagesAndOptionsPageOpensOneByItsName()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        string[] titles = null;
+        string licenses = null;
+        EventHandler<Eto.Headless.ShowingEventArgs> cancel = (sender, e) =>
+        {
+          if (!(e.Widget is Eto.Forms.Dialog<bool> dialog) || dialog.Title != "Options") return;
+          var tabs = dialog.Children.OfType<Eto.Forms.TabControl>().Single();
+          titles = tabs.Pages.Select(p => p.Text).ToArray();
+          licenses = string.Join("|", tabs.Pages.Single(p => p.Text == "Licenses").Children.OfType<Eto.Forms.Label>().Select(l => l.Text));
+          dialog.Children.OfType<Eto.Forms.Button>().Single(b => b.Text == "Cancel").PerformClick();
+        };
+        Eto.Headless.HeadlessPlatform.Showing += cancel;
+        try { s.Run("Options"); }
+        finally { Eto.Headless.HeadlessPlatform.Showing -= cancel; }
+        Assert.Contains("Command Options: Cancel", s.Text);
+        Assert.Contains("Advanced", titles);
+        Assert.Contains("Alerter", titles);
+        Assert.Contains("There are no licenses to display", licenses);
+
+        // The page alone, by its English name: OK applies what was set on it.
+        var alerter = Commands.Commands.Alerter.AlerterCommand.Instance;
+        Assert.False(alerter.Enabled);
+        EventHandler<Eto.Headless.ShowingEventArgs> enable = (sender, e) =>
+        {
+          if (!(e.Widget is Eto.Forms.Dialog<bool> dialog)) return;
+          dialog.Children.OfType<Eto.Forms.CheckBox>().Single(c => c.Text == "Enable command alerting").Checked = true;
+          dialog.Children.OfType<Eto.Forms.Button>().Single(b => b.Text == "OK").PerformClick();
+        };
+        Eto.Headless.HeadlessPlatform.Showing += enable;
+        try
+        {
+          s.Run("OptionsPage Alerter");
+          Assert.Contains("Command OptionsPage: Success", s.Text);
+          Assert.True(alerter.Enabled);
+        }
+        finally { Eto.Headless.HeadlessPlatform.Showing -= enable; alerter.Enabled = false; }
+
+        // The scripted form runs the page's script; an unknown name fails.
+        s.Run("-OptionsPage _Alerter");
+        Assert.EndsWith("Command OptionsPage: Success", s.Text.TrimEnd());
+        s.Run("-OptionsPage Nowhere");
+        Assert.Contains("Unknown options page: Nowhere", s.Text);
+        Assert.EndsWith("Command OptionsPage: Failure", s.Text.TrimEnd());
+      }
+    }
   }
 }
