@@ -463,19 +463,16 @@ namespace Tests
     }
 
     [Fact]
-    public void ScriptedPrintCallbackWritesThePdfBesideTheModelOnEnter()
+    public void ScriptedPrintWritesThePdfBesideTheModelOnEnter()
     {
       using (var s = new CommandsTests.Session())
-      using (var args = new Rhino.Runtime.NamedParametersEventArgs())
       {
         var pdf = System.IO.Path.Combine(PrintFolder(s), "model.pdf");
-        // Enter at the Print prompt takes its Go default (the PDF printer), Enter at the file name
-        // its default: beside the model.
+        // The host's -Print raises the plug-in's scripted print callback. Enter at the Print prompt
+        // takes its Go default (the PDF printer), Enter at the file name its default: beside the model.
         System.Console.SetIn(new System.IO.StringReader("\n\n"));
-        args.Set("doc", s.Doc.RuntimeSerialNumber);
-        Commands.Commands.PrintDialogCallback.ScriptedPrint(null, args);
-        Assert.True(args.TryGetInt("result", out int result));
-        Assert.True((int)Rhino.Commands.Result.Success == result, s.Text);
+        s.Run("-Print");
+        Assert.Contains("Command Print: Success", s.Text);
         Assert.Contains("File saved successfully " + pdf, s.Text);
         Assert.StartsWith("%PDF", System.IO.File.ReadAllText(pdf));
       }
@@ -491,11 +488,10 @@ namespace Tests
         Assert.True(args.TryGetInt("result", out int result));
         Assert.Equal((int)Rhino.Commands.Result.Failure, result);
 
+        // The host's Print raises the plug-in's print dialog callback with the active document.
         var pdf = System.IO.Path.Combine(PrintFolder(s), "model.pdf");
-        args.Set("doc", s.Doc.RuntimeSerialNumber);
-        Commands.Commands.PrintDialogCallback.ShowPrintDialog(null, args);
-        Assert.True(args.TryGetInt("result", out result));
-        Assert.Equal((int)Rhino.Commands.Result.Success, result);
+        s.Run("Print");
+        Assert.Contains("Command Print: Success", s.Text);
         Assert.True(System.IO.File.Exists(pdf));
       }
     }
