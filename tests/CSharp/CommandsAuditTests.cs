@@ -59,13 +59,8 @@ namespace Tests
       {
         var path = SaveModel(s, out var line, out var circle);
         Audit.MainInterface window = null;
-        EventHandler<ShowingEventArgs> answer = (sender, e) =>
-        {
-          // The progress dialog closes itself when the audit has read the file.
-          if (e.Widget is Audit.AuditProgressForm progress)
-            for (int i = 0; i < 600 && progress.Visible; i++) System.Threading.Thread.Sleep(50);
-          if (e.Widget is Audit.MainInterface main) window = main;
-        };
+        // The progress dialog closes itself when the audit has read the file; then the window shows.
+        EventHandler<ShowingEventArgs> answer = (sender, e) => { if (e.Widget is Audit.MainInterface main) window = main; };
         HeadlessPlatform.Showing += answer;
         try { s.Run("Audit3dmFile \"" + path + "\""); }
         finally { HeadlessPlatform.Showing -= answer; File.Delete(path); }

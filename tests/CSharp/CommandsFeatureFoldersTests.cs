@@ -307,13 +307,8 @@ namespace Tests
         var path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "audit-" + Guid.NewGuid().ToString("N") + ".3dm");
         Assert.True(s.Doc.WriteFile(path, new Rhino.FileIO.FileWriteOptions()));
         global::Commands.Commands.Audit3dmFile.MainInterface window = null;
-        EventHandler<ShowingEventArgs> answer = (sender, e) =>
-        {
-          // The progress dialog closes itself when the audit has read the file.
-          if (e.Widget is global::Commands.Commands.Audit3dmFile.AuditProgressForm progress)
-            for (int i = 0; i < 600 && progress.Visible; i++) System.Threading.Thread.Sleep(50);
-          if (e.Widget is global::Commands.Commands.Audit3dmFile.MainInterface main) window = main;
-        };
+        // The progress dialog closes itself when the audit has read the file; then the window shows.
+        EventHandler<ShowingEventArgs> answer = (sender, e) => { if (e.Widget is global::Commands.Commands.Audit3dmFile.MainInterface main) window = main; };
         HeadlessPlatform.Showing += answer;
         try { s.Run("Audit3dmFile \"" + path + "\""); }
         finally { HeadlessPlatform.Showing -= answer; }

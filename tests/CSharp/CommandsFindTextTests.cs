@@ -39,7 +39,7 @@ namespace Tests
         s.Run("-Text abc 0,10,0");
         Assert.Equal(new[] { "Hello", "HelloWorld", "abc" }, s.Doc.Objects.OfType<TextObject>().Select(t => t.TextGeometry.PlainText));
 
-        s.Run("-FindText Find=Hello Replace=Bye ReplaceAll \"\"");
+        s.Run("-FindText MatchCase=No WholeWord=No Find=Hello Replace=Bye ReplaceAll \"\"");
         Assert.Equal(new[] { "Bye", "ByeWorld", "abc" }, s.Doc.Objects.OfType<TextObject>().Select(t => t.TextGeometry.PlainText));
 
         s.Run("-FindText Find=World SelectAll \"\"");

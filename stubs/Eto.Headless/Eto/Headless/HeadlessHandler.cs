@@ -1,7 +1,7 @@
 // Headless Eto platform: the one handler behind every Eto widget. It keeps the values set on it,
 // raises the widget's On<Name>Changed callback when a value changes, and shows windows and
 // dialogs without drawing them: Show/ShowModal raise Shown, give HeadlessPlatform.Showing a
-// chance to drive the window, and return at once.
+// chance to drive the window, and return at once (ShowModal once the work the dialog set going ends).
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -190,6 +190,7 @@ namespace Eto.Headless
 
     void Open(bool modal)
     {
+      int atWork = PoolThreadsAtWork();
       _values["Visible"] = true;
       _values["IsOpen"] = true;
       // as a native window does, one shown for the first time loads its controls first
@@ -202,8 +203,34 @@ namespace Eto.Headless
       }
       Raise("OnShown", EventArgs.Empty);
       HeadlessPlatform.OnShowing(new ShowingEventArgs(this, modal));
-      // a modal window returns at once: what the code left open is closed as the user would
+      // a modal dialog that set work going in other threads as it was shown (it closes itself when
+      // the work ends) is waited for, the user-interface thread's work handled meanwhile; then, as a
+      // modal window returns at once, what the code left open is closed as the user would
+      if (modal) HandleWorkWhileOpen(atWork);
       if (modal && IsOpen) Close();
+    }
+
+    /// <summary>The pool's threads at work (on tasks, timers, posted callbacks).</summary>
+    static int PoolThreadsAtWork()
+    {
+      System.Threading.ThreadPool.GetMaxThreads(out int max, out _);
+      System.Threading.ThreadPool.GetAvailableThreads(out int available, out _);
+      return max - available;
+    }
+
+    /// <summary>
+    /// While the window is open and more pool threads are at work than before it was shown, handles the
+    /// user-interface thread's work (its Windows Forms messages, where the work's progress is posted);
+    /// a few quiet rounds let work just handed over begin, and what it posted last run.
+    /// </summary>
+    void HandleWorkWhileOpen(int atWorkBefore)
+    {
+      for (int quiet = 0; IsOpen && quiet < 5; )
+      {
+        System.Windows.Forms.Application.DoEvents();
+        System.Threading.Thread.Sleep(10);
+        quiet = PoolThreadsAtWork() > atWorkBefore ? 0 : quiet + 1;
+      }
     }
 
     /// <summary>Whether the window is shown and not closed yet.</summary>
