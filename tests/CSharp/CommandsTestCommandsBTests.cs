@@ -263,13 +263,29 @@ namespace Tests
     }
 
     [Fact]
-    public void ScriptedXamlEtoAddsTheTypedPoint()
+    public void XamlEtoAddsTheTypedPointOrThePointOfItsXamlDialog()
     {
       using (var s = new CommandsTests.Session())
       {
         s.Run("-TestXamlEto 1,2,3");
         var point = Assert.IsType<Rhino.DocObjects.PointObject>(Assert.Single(s.Doc.Objects));
         Assert.Equal(new Point3d(1, 2, 3), point.PointGeometry.Location);
+
+        // Interactive: the dialog is read from its XAML view; its steppers are bound to the view
+        // model's point and its OK button adds it.
+        EventHandler<ShowingEventArgs> answer = (o, e) =>
+        {
+          var dialog = (Eto.Forms.Dialog<Rhino.Commands.Result>)e.Widget;
+          var steppers = dialog.Children.OfType<Eto.Forms.NumericStepper>().ToArray();
+          steppers[1].Value = 7;
+          steppers[2].Value = -1.5;
+          dialog.DefaultButton.PerformClick();
+        };
+        HeadlessPlatform.Showing += answer;
+        try { s.Run("TestXamlEto"); }
+        finally { HeadlessPlatform.Showing -= answer; }
+        Assert.Contains("Command TestXamlEto: Success", s.Text);
+        Assert.Equal(new Point3d(0, 7, -1.5), s.Doc.Objects.OfType<Rhino.DocObjects.PointObject>().Last().PointGeometry.Location);
       }
     }
   }
