@@ -66,6 +66,30 @@ Public Class SurfaceComponentsTests
   End Sub
 
   <Fact>
+  Public Sub SphereCylinderAndConeGiveSurfacesOfRevolutionMeasuredOnTheSurface()
+    ' Each surface goes into an Area component: the sphere of radius 2 has 16 pi, the side of the
+    ' cylinder of radius 1 and length 3 has 6 pi, the side of the cone of radius 3 and length 4 has 15 pi.
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim shapes As IGH_Component() = {
+      Place("{DABC854D-F50E-408a-B001-D043C7DE151D}", document, Nothing, New GH_Number(2)),
+      Place("{0373008A-80EE-45be-887D-AB5A244AFC29}", document, Nothing, New GH_Number(1), New GH_Number(3)),
+      Place("{03E331ED-C4D1-4a23-AFA2-F57B87D2043C}", document, Nothing, New GH_Number(3), New GH_Number(4))}
+    Dim areas As New List(Of IGH_Component)
+    For Each shape As IGH_Component In shapes
+      Dim area As IGH_Component = Place("{2E205F24-9279-47b2-B414-D06DCD0B21A7}", document)
+      area.Params.Input(0).AddSource(shape.Params.Output(0))
+      areas.Add(area)
+    Next
+    document.NewSolution(False)
+    For Each shape As IGH_Component In shapes
+      Assert.Empty(shape.RuntimeMessages(GH_RuntimeMessageLevel.Error))
+    Next
+    Assert.Equal(16 * Math.PI, CDbl(Values(areas(0), 0).Single()), 4)
+    Assert.Equal(6 * Math.PI, CDbl(Values(areas(1), 0).Single()), 4)
+    Assert.Equal(15 * Math.PI, CDbl(Values(areas(2), 0).Single()), 4)
+  End Sub
+
+  <Fact>
   Public Sub AnalysisMeasuresBrepsAndRejectsOpenCurves()
     ' Area and volume of the 2 x 3 x 4 box brep, with their centroids in the middle of the box.
     Dim area As IGH_Component = Solve("{2E205F24-9279-47b2-B414-D06DCD0B21A7}", BoxBrep())

@@ -134,7 +134,37 @@ namespace Rhino.Geometry
       }
       return FromTriangles(tris);
     }
-    public static AreaMassProperties Compute(Brep brep) { return brep == null ? null : FromPolygons(brep.m_faces.Select(f => (IList<Point3d>)f)); }
+    /// <summary>A face that keeps a curved surface is measured on the surface, the others on their polygon.</summary>
+    public static AreaMassProperties Compute(Brep brep)
+    {
+      if (brep == null) return null;
+      var curved = brep.m_face_surfaces.Where(f => f.Key < brep.m_faces.Count && !f.Value.IsPlanar()).ToDictionary(f => f.Key, f => f.Value);
+      var parts = curved.Values.Select(FromSurface).ToList();
+      parts.Add(FromPolygons(brep.m_faces.Where((f, i) => !curved.ContainsKey(i)).Select(f => (IList<Point3d>)f)));
+      parts.RemoveAll(m => m == null);
+      return parts.Count == 0 ? null : WeightedSum(parts, parts.Select(m => 1.0));
+    }
+    /// <summary>Area, centroid and second moments of the surface: |Su x Sv| integrated over its domain (two-point Gauss rule on a grid of cells).</summary>
+    static AreaMassProperties FromSurface(Surface surface)
+    {
+      const int n = 32;
+      double g = 0.5 / Math.Sqrt(3);
+      Interval du = surface.Domain(0), dv = surface.Domain(1);
+      double cell = Math.Abs(du.Length * dv.Length) / (4.0 * n * n), total = 0, x = 0, y = 0, z = 0;
+      Vector3d second = Vector3d.Zero;
+      for (int i = 0; i < n; i++)
+        for (int j = 0; j < n; j++)
+          foreach (var a in new[] { -g, g })
+            foreach (var b in new[] { -g, g })
+            {
+              if (!surface.Evaluate(du.ParameterAt((i + 0.5 + a) / n), dv.ParameterAt((j + 0.5 + b) / n), 1, out Point3d p, out Vector3d[] d)) continue;
+              double w = Vector3d.CrossProduct(d[0], d[1]).Length * cell;
+              total += w; x += w * p.X; y += w * p.Y; z += w * p.Z;
+              second += new Vector3d(p.X * p.X, p.Y * p.Y, p.Z * p.Z) * w;
+            }
+      if (total <= 0) return null;
+      return new AreaMassProperties(total, new Point3d(x / total, y / total, z / total)) { m_originSecond = second };
+    }
     public static AreaMassProperties Compute(Surface surface)
     {
       if (surface == null) return null;

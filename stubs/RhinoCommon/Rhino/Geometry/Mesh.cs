@@ -335,8 +335,15 @@ namespace Rhino.Geometry
     {
       if (brep == null) return null;
       var list = new List<Mesh>();
-      foreach (var f in brep.m_faces)
+      for (int fi = 0; fi < brep.m_faces.Count; fi++)
       {
+        var f = brep.m_faces[fi];
+        // A face that keeps a curved surface is meshed over the surface.
+        if (brep.m_face_surfaces.TryGetValue(fi, out var surface) && !surface.IsPlanar())
+        {
+          list.Add(SurfaceGrid(surface));
+          continue;
+        }
         // A planar face with a maximum edge length is triangulated inside (Mesh.MaximumEdgeLength.cs).
         if (meshingParameters != null && meshingParameters.MaximumEdgeLength > 0
           && CreateFromPlanarPolygon(f, meshingParameters.MaximumEdgeLength, meshingParameters.MaximumEdgeLength * 1e-6) is Mesh refined)
@@ -474,13 +481,18 @@ namespace Rhino.Geometry
     public static Mesh CreateFromSubD(SubD subd) { return null; }
     public static Mesh CreateFromSubD(SubD subd, int displayDensity) { return null; }
     public static Mesh CreateFromSubD(SubD subd, SubDDisplayParameters.Density density) { return CreateFromSubD(subd, (int)density); }
-    /// <summary>A grid of quads sampled over the surface's domain.</summary>
+    /// <summary>The mesh of the surface's one-face brep, else a grid of quads sampled over the surface's domain.</summary>
     public static Mesh CreateFromSurface(Surface surface) { return CreateFromSurface(surface, null); }
     public static Mesh CreateFromSurface(Surface surface, MeshingParameters meshingParameters)
     {
       if (surface == null) return null;
       var brep = surface.ToBrep();
       if (brep != null) { var parts = CreateFromBrep(brep, meshingParameters); if (parts != null && parts.Length == 1) return parts[0]; }
+      return SurfaceGrid(surface);
+    }
+    /// <summary>A grid of quads sampled over the surface's domain.</summary>
+    static Mesh SurfaceGrid(Surface surface)
+    {
       const int n = 16;
       var du = surface.Domain(0); var dv = surface.Domain(1);
       var m = new Mesh();

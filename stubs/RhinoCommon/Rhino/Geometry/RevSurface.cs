@@ -41,5 +41,13 @@ namespace Rhino.Geometry
       var a = m_axis; a.Transform(xform); m_axis = a;
     }
     internal override GeometryBase DuplicateShallowCopy() { var s = (RevSurface)base.DuplicateShallowCopy(); s.m_curve = (Curve)m_curve.Duplicate(); return s; }
+    /// <summary>A one-face brep whose face keeps the surface (its area and mesh are the surface's); the face polygon runs through its four corners.</summary>
+    public override Brep ToBrep()
+    {
+      Interval u = Domain(0), v = Domain(1);
+      var brep = new Brep(new[] { new[] { Evaluate(u.T0, v.T0), Evaluate(u.T1, v.T0), Evaluate(u.T1, v.T1), Evaluate(u.T0, v.T1) } });
+      brep.m_face_surfaces[0] = this;
+      return brep;
+    }
   }
 }
