@@ -18,6 +18,8 @@ Public Class GrasshopperPluginTests
     ' Grasshopper.dll, with its own commands, then the plug-in.
     host.LoadAssembly(GetType(Grasshopper.Instances).Assembly, PluginLog)
     host.LoadAssembly(GetType(GrasshopperPlugin.GrasshopperPlugin).Assembly, PluginLog)
+    ' Then the host's own commands (Export...).
+    host.LoadAssembly(GetType(Host.CommandRegistry).Assembly, IO.TextWriter.Null)
     Return host
   End Function
 

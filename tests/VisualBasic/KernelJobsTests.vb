@@ -783,6 +783,35 @@ Public Class KernelJobsHostTests
     Assert.Equal(0, geometry.PersistentData.DataCount)
   End Sub
 
+  <Fact>
+  Public Sub ParamMenuPreviewsAndBakesItsPointsIntoTheHostDocument()
+    Dim host As New Rhino.RhinoDoc()
+    Rhino.RhinoDoc.ActiveDoc = host
+    Dim lineId As Guid = host.Objects.AddLine(New Line(0, 0, 0, 6, 0, 0))
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim points As Param_Point = DirectCast(s_server.EmitObject(New Param_Point().ComponentGuid), Param_Point)
+    points.PersistentData.Append(New GH_Point(New Point3d(4, 5, 6)))
+    document.AddObject(points, False)
+    document.NewSolution(False)
+
+    ' Preview is on; its item hides the param's preview.
+    Click(points, "Preview")
+    Assert.True(points.Hidden)
+    ' Bake asks the attributes of the new objects first.
+    GrasshopperEditorMenuTests.WhenShown("Attributes", Sub(dlg) GrasshopperEditorMenuTests.ControlOf(Of System.Windows.Forms.Button)(dlg, Function(b) b.Name = "btnOK").PerformClick())
+    Click(points, "Bake…")
+    Dim file As String = Path.Combine(Path.GetTempPath(), "bake-" & Guid.NewGuid().ToString("N") & ".3dm")
+    Try
+      Assert.True(GrasshopperPluginTests.Registry.RunLine("Export " & file))
+      Dim model As Rhino.FileIO.File3dm = Rhino.FileIO.File3dm.Read(file)
+      Assert.Equal(2, model.Objects.Count)
+      Assert.Contains(model.Objects, Function(o) o.Id = lineId)
+      Assert.Contains(model.Objects, Function(o) TypeOf o.Geometry Is Rhino.Geometry.Point AndAlso DirectCast(o.Geometry, Rhino.Geometry.Point).Location = New Point3d(4, 5, 6))
+    Finally
+      System.IO.File.Delete(file)
+    End Try
+  End Sub
+
   Private Shared Sub Click(ByVal param As IGH_Param, ByVal text As String)
     Using menu As New System.Windows.Forms.ContextMenuStrip()
       param.AppendMenuItems(menu)

@@ -220,7 +220,7 @@ Namespace Grasshopper.Kernel
 
         Public Overridable ReadOnly Property IsBakeCapable() As Boolean
             Get
-                ' False by default, so the Bake item appears only for overrides that return True.
+                ' False by default; the menu asks objects that bake through IGH_BakeAwareObject there.
                 Return False
             End Get
         End Property
@@ -240,9 +240,12 @@ Namespace Grasshopper.Kernel
             End If
 
             ' The preview toggle is offered only to top-level objects that report preview
-            ' capability.
-            If Me.IsPreviewCapable AndAlso Me.Attributes.IsTopLevel = True Then Me.Menu_AppendPreviewItem(iMenu)
-            If Me.IsBakeCapable = True Then Me.Menu_AppendBakeItem(iMenu)
+            ' capability. Objects that preview or bake through IGH_PreviewObject or
+            ' IGH_BakeAwareObject answer there.
+            Dim preview As IGH_PreviewObject = TryCast(Me, IGH_PreviewObject)
+            Dim bake As IGH_BakeAwareObject = TryCast(Me, IGH_BakeAwareObject)
+            If If(preview Is Nothing, Me.IsPreviewCapable, preview.IsPreviewCapable) AndAlso Me.Attributes.IsTopLevel = True Then Me.Menu_AppendPreviewItem(iMenu)
+            If If(bake Is Nothing, Me.IsBakeCapable, bake.IsBakeCapable) Then Me.Menu_AppendBakeItem(iMenu)
 
             ' Separators divide the menu into name and actions, messages, derived items, and help.
             GH_DocumentObject.Menu_AppendSeparator(iMenu)
@@ -313,12 +316,18 @@ Namespace Grasshopper.Kernel
         ''' into the instance creation menu of this "active" object.</summary>
         ''' <param name="iMenu"></param>
         Protected Sub Menu_AppendPreviewItem(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
-            GH_DocumentObject.Menu_AppendGenericMenuItem(iMenu, "Preview", AddressOf Menu_PreviewItemCheckChanged, Nothing, Nothing, True, Me.PreviewGeometry)
+            Dim preview As IGH_PreviewObject = TryCast(Me, IGH_PreviewObject)
+            GH_DocumentObject.Menu_AppendGenericMenuItem(iMenu, "Preview", AddressOf Menu_PreviewItemCheckChanged, Nothing, Nothing, True, If(preview Is Nothing, Me.PreviewGeometry, Not preview.Hidden))
         End Sub
         Private Sub Menu_PreviewItemCheckChanged(ByVal sender As Object, ByVal e As EventArgs)
-            ' Flips the stored flag; the menu item's checked state was taken from PreviewGeometry
-            ' when the menu was built.
-            Me.PreviewGeometry = (Not Me.PreviewGeometry)
+            ' Flips the stored flag (Hidden for preview objects); the menu item's checked state was
+            ' taken from it when the menu was built.
+            Dim preview As IGH_PreviewObject = TryCast(Me, IGH_PreviewObject)
+            If preview Is Nothing Then
+                Me.PreviewGeometry = (Not Me.PreviewGeometry)
+            Else
+                preview.Hidden = Not preview.Hidden
+            End If
             ' Only the preview is expired (False), so toggling preview does not request a
             ' recompute.
             Me.ExpirePreview(False)
@@ -345,7 +354,12 @@ Namespace Grasshopper.Kernel
             If (rc = System.Windows.Forms.DialogResult.OK) Then
                 ' The target is whichever document is active when the dialog closes.
                 Dim doc As Rhino.RhinoDoc = Rhino.RhinoDoc.ActiveDoc
-                Me.BakeGeometry(doc, attribEditor.GetAttributes, New List(Of Guid))
+                Dim bake As IGH_BakeAwareObject = TryCast(Me, IGH_BakeAwareObject)
+                If bake Is Nothing Then
+                    Me.BakeGeometry(doc, attribEditor.GetAttributes, New List(Of Guid))
+                Else
+                    bake.BakeGeometry(doc, attribEditor.GetAttributes, New List(Of Guid))
+                End If
                 ' Regenerates the document so the baked objects appear.
                 doc.Views.Redraw()
             End If
@@ -356,8 +370,8 @@ Namespace Grasshopper.Kernel
         ''' for preview inside the viewport</summary>
         Public Overridable ReadOnly Property IsPreviewCapable() As Boolean Implements IGH_ActiveObject.IsPreviewCapable
             Get
-                ' False by default, so the Preview item appears only for overrides that return
-                ' True.
+                ' False by default; the menu asks objects that preview through IGH_PreviewObject
+                ' there.
                 Return False
             End Get
         End Property
