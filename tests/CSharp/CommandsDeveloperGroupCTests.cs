@@ -67,6 +67,19 @@ namespace Tests
     }
 
     [Fact]
+    public void MassPropWeightedSumTakesThePickedPlanarSurfaces()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // Planar surfaces are one-face breps in the document.
+        var a = s.Doc.Objects.AddBrep(Brep.CreateFromCornerPoints(new Point3d(0, 0, 0), new Point3d(4, 0, 0), new Point3d(4, 4, 0), new Point3d(0, 4, 0), 0.001));
+        var b = s.Doc.Objects.AddBrep(Brep.CreateFromCornerPoints(new Point3d(10, 0, 0), new Point3d(20, 0, 0), new Point3d(20, 10, 0), new Point3d(10, 10, 0), 0.001));
+        s.Run("TestMassPropWeightedSum " + a + " " + b);
+        Assert.Contains("Command TestMassPropWeightedSum: Success", s.Text);
+      }
+    }
+
+    [Fact]
     public void DragStrengthTestCommandRuns()
     {
       using (var s = new CommandsTests.Session())

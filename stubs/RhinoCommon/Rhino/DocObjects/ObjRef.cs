@@ -56,7 +56,7 @@ namespace Rhino.DocObjects
     public Geometry.Hatch Hatch() { return Geometry() as Geometry.Hatch; }
     public Geometry.Light Light() { return Geometry() as Geometry.Light; }
     public Geometry.ClippingPlaneSurface ClippingPlaneSurface() { return Geometry() as Geometry.ClippingPlaneSurface; }
-    public Geometry.Surface Surface() { return Geometry() as Geometry.Surface; }
+    public Geometry.Surface Surface() { return Geometry() as Geometry.Surface ?? Face(); }
     public Geometry.Extrusion Extrusion() { return Geometry() as Geometry.Extrusion; }
     public Brep Brep() { return (m_object?.Geometry as Brep) ?? (Geometry() as Brep) ?? (Geometry() as Geometry.Surface)?.ToBrep(); }
     /// <summary>The surface picked (a brep's first face for a brep) and the parameters closest to the pick point (the middle of its domain when the pick has no point).</summary>
