@@ -80,6 +80,21 @@ namespace Tests
     }
 
     [Fact]
+    public void CenterObjectsCentresACurveOnItsOwnExtent()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // A cubic arch: its control points reach y = 6, the curve itself y = 4.5.
+        var arch = s.Doc.Objects.AddCurve(Curve.CreateControlPointCurve(new[] { new Point3d(0, 0, 0), new Point3d(2, 6, 0), new Point3d(4, 6, 0), new Point3d(6, 0, 0) }, 3));
+        s.Run("TestCenterObjects " + arch + " \"\" \"\"");
+        Assert.Contains("Command TestCenterObjects: Success", s.Text);
+        var curve = ((Rhino.DocObjects.CurveObject)s.Doc.Objects.FindId(arch)).CurveGeometry;
+        Assert.True(curve.PointAtStart.DistanceTo(new Point3d(-3, -2.25, 0)) < 1e-9, curve.PointAtStart.ToString());
+        Assert.True(curve.PointAt(curve.Domain.Mid).DistanceTo(new Point3d(0, 2.25, 0)) < 1e-9, curve.PointAt(curve.Domain.Mid).ToString());
+      }
+    }
+
+    [Fact]
     public void DragStrengthTestCommandRuns()
     {
       using (var s = new CommandsTests.Session())

@@ -33,7 +33,9 @@ namespace Rhino.Geometry
       return Transform(Geometry.Transform.Rotation(angleRadians, rotationAxis, rotationCenter));
     }
 
-    public BoundingBox GetBoundingBox(bool accurate) { return new BoundingBox(DefiningPoints()); }
+    /// <summary>The points whose box is the geometry's own (accurate) box: the defining points, unless these lie off the geometry.</summary>
+    internal virtual IEnumerable<Point3d> AccuratePoints() { return DefiningPoints(); }
+    public BoundingBox GetBoundingBox(bool accurate) { return new BoundingBox(accurate ? AccuratePoints() : DefiningPoints()); }
     public BoundingBox GetBoundingBox(Transform xform) { return new BoundingBox(DefiningPoints(), xform); }
     public BoundingBox GetBoundingBox(Plane plane)
     {

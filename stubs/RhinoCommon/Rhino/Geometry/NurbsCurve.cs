@@ -122,6 +122,8 @@ namespace Rhino.Geometry
       }
     }
     internal override IEnumerable<Point3d> DefiningPoints() { return m_cv.Select(p => new Point3d(p)); }
+    /// <summary>The curve's own points (its samples), not its control points.</summary>
+    internal override IEnumerable<Point3d> AccuratePoints() { return base.DefiningPoints(); }
     internal override GeometryBase DuplicateShallowCopy() { return new NurbsCurve(this); }
 
     public static NurbsCurve CreateFromPoints(IEnumerable<Point3d> points, int degree)

@@ -80,6 +80,7 @@ namespace Rhino.Geometry
     }
     internal override void ApplyTransform(Transform xform) { foreach (var s in m_segments) s.Transform(xform); }
     internal override IEnumerable<Point3d> DefiningPoints() { return m_segments.SelectMany(s => s.DefiningPoints()); }
+    internal override IEnumerable<Point3d> AccuratePoints() { return m_segments.SelectMany(s => s.AccuratePoints()); }
     internal override GeometryBase DuplicateShallowCopy()
     {
       var c = new PolyCurve();
