@@ -41,6 +41,7 @@ namespace Tests
         rm.SetChild(bump, "bump-texture");
         s.Doc.RenderMaterials.Add(rm);
         obj.Attributes.RenderMaterial = rm;
+        obj.CommitChanges();
         s.Run("TestRHCUsedMappingChannels " + id);
         Assert.Contains("Diffuse texture uses mapping channel 2: " + TextureMappingType.PlaneMapping, s.Text);
         Assert.Contains("Bump texture uses mapping channel 5: <channel does not exist>", s.Text);
@@ -51,6 +52,7 @@ namespace Tests
         material.SetBitmapTexture(new Texture { FileName = "checks.png", MappingChannelId = 2 });
         obj.Attributes.MaterialIndex = s.Doc.Materials.Add(material);
         obj.Attributes.MaterialSource = ObjectMaterialSource.MaterialFromObject;
+        obj.CommitChanges();
         s.Run("TestRHCMeshCachedTCs " + id);
         Assert.Contains("Count 4, Id " + plane.Id, s.Text);
         s.Run("TestRHCTextureProjection " + id);

@@ -93,6 +93,7 @@ namespace Tests
         a.Attributes.SetUserString("Maker", "%<ObjectName()>%");
         a.Attributes.Name = "bolt";
         b.Attributes.SetUserString("Maker", "Acme");
+        a.CommitChanges(); b.CommitChanges();
         a.Select(true); b.Select(true);
 
         // The Attribute User Text page shows this control for the selected objects.
@@ -113,6 +114,7 @@ namespace Tests
         // One object: a text field shows its result and is kept as the formula.
         b.Select(false);
         a.Attributes.SetUserString("Maker", "%<ObjectName()>%");
+        a.CommitChanges();
         control.InitializeControls(new Rhino.UI.ObjectPropertiesPageEventArgs(null, s.Doc).Objects);
         Assert.Equal("bolt", control.Items.Single(i => i.Key == "Maker").Value);
         control.OnApply();

@@ -106,8 +106,11 @@ namespace Tests
         var vp = s.Doc.Views.ActiveView.ActiveViewport;
         vp.SetToPlanView(Point3d.Origin, Vector3d.XAxis, Vector3d.YAxis, false);
         var box = s.Doc.Objects.AddBrep(Brep.CreateFromBox(new BoundingBox(new Point3d(3, 1, 0), new Point3d(13, 5, 2))));
+        int boxLayer = s.Doc.Objects.FindId(box).Attributes.LayerIndex;
         s.Run("-Make2D " + box + " \"\" \"\"");
         Assert.Contains("Command Make2D: Success", s.Text);
+        // The box stays on its layer.
+        Assert.Equal(boxLayer, s.Doc.Objects.FindId(box).Attributes.LayerIndex);
         var drawn = s.Doc.Objects.OfType<CurveObject>().ToList();
         Assert.NotEmpty(drawn);
         var bbox = BoundingBox.Empty;

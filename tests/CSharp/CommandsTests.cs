@@ -128,10 +128,13 @@ namespace Tests
         var a = s.Doc.Objects.AddPoint(new Point3d(0, 0, 0));
         var b = s.Doc.Objects.AddPoint(new Point3d(1, 0, 0));
         var c = s.Doc.Objects.AddPoint(new Point3d(2, 0, 0));
-        s.Doc.Objects.FindId(a).Attributes.SetUserString("Width", "10");
-        s.Doc.Objects.FindId(b).Attributes.SetUserString("Height", "10");
-        s.Doc.Objects.FindId(c).Attributes.SetUserString("Height", "%<ObjectName()>%");
-        s.Doc.Objects.FindId(c).Attributes.Name = "ten";
+        foreach (var (id, key, value) in new[] { (a, "Width", "10"), (b, "Height", "10"), (c, "Height", "%<ObjectName()>%") })
+        {
+          var obj = s.Doc.Objects.FindId(id);
+          obj.Attributes.SetUserString(key, value);
+          if (id == c) obj.Attributes.Name = "ten";
+          obj.CommitChanges();
+        }
 
         s.Run("SelKey wid*");
         Assert.Equal(new[] { a }, s.Doc.Objects.GetSelectedObjects(false, false).Select(o => o.Id).ToArray());

@@ -336,9 +336,12 @@ namespace Tests
         var a = s.Doc.Objects.AddPoint(new Point3d(0, 0, 0));
         var b = s.Doc.Objects.AddPoint(new Point3d(1, 0, 0));
         var c = s.Doc.Objects.AddPoint(new Point3d(2, 0, 0));
-        s.Doc.Objects.FindId(a).Attributes.SetUserString("Part", "A-1");
-        s.Doc.Objects.FindId(b).Attributes.SetUserString("Part", "B-2");
-        s.Doc.Objects.FindId(c).Attributes.SetUserString("Maker", "A-1");
+        foreach (var (id, key, value) in new[] { (a, "Part", "A-1"), (b, "Part", "B-2"), (c, "Maker", "A-1") })
+        {
+          var obj = s.Doc.Objects.FindId(id);
+          obj.Attributes.SetUserString(key, value);
+          obj.CommitChanges();
+        }
         s.Run("SelKeyValue pa* a-?");
         Assert.Equal(new[] { a }, s.Doc.Objects.GetSelectedObjects(false, false).Select(o => o.Id).ToArray());
       }

@@ -873,8 +873,8 @@ namespace Commands.Commands.Make2DCommand
           else if (src != null)
           {
             sourceLayerIndex = src.Attributes.LayerIndex;
-            // attribs refers to the source object's attribute instance, so the changes below
-            // modify that object rather than a copy.
+            // attribs is a copy of the source object's attributes: the changes below are for the
+            // output curves and are never committed to the source object.
             attribs = src.Attributes;
             attribs.MaterialIndex = -1;
 
@@ -1263,7 +1263,7 @@ namespace Commands.Commands.Make2DCommand
           else if(source != null)
           {
             sourceLayerIndex = source.Attributes.LayerIndex;
-            // As with curves, attribs refers to the source object's attributes, not a copy.
+            // As with curves, attribs is a copy of the source object's attributes.
             attribs = source.Attributes;
             attribs.MaterialIndex = -1;
 

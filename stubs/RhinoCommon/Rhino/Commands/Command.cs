@@ -70,6 +70,8 @@ namespace Rhino.Commands
         {
           foreach (var picked in Rhino.Input.Custom.GetObject.PostSelected) (picked.Document?.Objects.FindId(picked.Id) ?? picked).Select(false);
           Rhino.Input.Custom.GetObject.PostSelected.Clear();
+          // Attribute edits the command left uncommitted are dropped.
+          if (doc != null) foreach (var obj in doc.Objects) obj.m_edited_attributes = null;
         }
         EndCommand?.Invoke(this, new CommandEventArgs(this, doc, rc));
       }

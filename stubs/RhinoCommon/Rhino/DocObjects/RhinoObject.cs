@@ -12,6 +12,8 @@ namespace Rhino.DocObjects
 
     internal GeometryBase m_geometry;
     internal ObjectAttributes m_attributes;
+    /// <summary>The attributes handed out for editing; they reach the object through CommitChanges or the document's modify calls.</summary>
+    internal ObjectAttributes m_edited_attributes;
     internal int m_selected; // 0 = not, 1 = selected, 2 = selected persistently
 
     internal RhinoObject() { RuntimeSerialNumber = s_next_serial++; s_by_serial[RuntimeSerialNumber] = this; }
@@ -81,10 +83,20 @@ namespace Rhino.DocObjects
       }
       return ids.ToArray();
     }
+    /// <summary>A copy of the object's attributes to edit (the same copy until committed); its user dictionary and user data are the object's own.</summary>
     public ObjectAttributes Attributes
     {
-      get { return m_attributes; }
-      set { m_attributes = value; }
+      get
+      {
+        if (m_edited_attributes == null && m_attributes != null)
+        {
+          // Made first, so that the copy shares them.
+          _ = m_attributes.UserDictionary; _ = m_attributes.UserData;
+          m_edited_attributes = m_attributes.Duplicate();
+        }
+        return m_edited_attributes;
+      }
+      set { m_edited_attributes = value; }
     }
     public virtual ObjectType ObjectType => m_geometry?.ObjectType ?? ObjectType.None;
     public override string Name { get { return m_attributes?.Name; } set { if (m_attributes != null) m_attributes.Name = value; } }
@@ -112,7 +124,7 @@ namespace Rhino.DocObjects
     public int IsSelected(bool checkSubObjects) { return m_selected; }
     public bool IsSelectable() { return IsSelectable(false, false, false, false); }
     /// <summary>The indices of the groups the object is in; null when none.</summary>
-    public int[] GetGroupList() { return Attributes?.GetGroupList(); }
+    public int[] GetGroupList() { return m_attributes?.GetGroupList(); }
     /// <summary>True when the object's geometry can be meshed: surfaces, breps, extrusions, meshes and subdivision objects.</summary>
     public bool IsMeshable(Geometry.MeshType meshType)
     {
@@ -166,7 +178,7 @@ namespace Rhino.DocObjects
     readonly HashSet<Guid> m_analysis_modes = new HashSet<Guid>();
     public bool InVisualAnalysisMode() { return m_analysis_modes.Count > 0; }
     /// <summary>The layer the object is on, in the document.</summary>
-    public Layer ObjectLayer(RhinoDoc doc) { return (doc ?? Document)?.Layers.FindIndex(Attributes.LayerIndex); }
+    public Layer ObjectLayer(RhinoDoc doc) { return (doc ?? Document)?.Layers.FindIndex(m_attributes.LayerIndex); }
     public bool InVisualAnalysisMode(Display.VisualAnalysisMode mode) { return mode != null && m_analysis_modes.Contains(mode.Id); }
     public bool EnableVisualAnalysisMode(Display.VisualAnalysisMode mode, bool enable)
     {
@@ -195,7 +207,7 @@ namespace Rhino.DocObjects
     public bool CommitChanges()
     {
       if (Document == null) return false;
-      Document.Objects.ModifyAttributes(this, m_attributes, true);
+      Document.Objects.ModifyAttributes(this, Attributes, true);
       return true;
     }
 

@@ -36,8 +36,9 @@ namespace Rhino.DocObjects.Tables
       {
         var obj = Document.Objects.FindId(id);
         if (obj == null) continue;
-        obj.Attributes.AddToGroup(groupIndex);
-        any = true;
+        var attributes = obj.Attributes;
+        attributes.AddToGroup(groupIndex);
+        any |= Document.Objects.ModifyAttributes(obj, attributes, true);
       }
       return any;
     }

@@ -35,7 +35,7 @@ namespace Rhino.DocObjects.Tables
       {
         var bb = BoundingBox.Empty;
         foreach (var o in this)
-          if (o.Visible && (o.Attributes.LayerIndex < 0 || o.Attributes.LayerIndex >= m_doc.Layers.Count || m_doc.Layers[o.Attributes.LayerIndex].IsVisible)) bb.Union(o.GetBoundingBox());
+          if (o.Visible && (o.m_attributes.LayerIndex < 0 || o.m_attributes.LayerIndex >= m_doc.Layers.Count || m_doc.Layers[o.m_attributes.LayerIndex].IsVisible)) bb.Union(o.GetBoundingBox());
         return bb;
       }
     }
@@ -353,6 +353,7 @@ namespace Rhino.DocObjects.Tables
       var attrs = newAttributes.Duplicate();
       attrs.ObjectId = obj.Id;
       obj.m_attributes = attrs;
+      obj.m_edited_attributes = null;
       if (!obj.Visible || obj.IsLocked) obj.m_selected = 0;
       m_doc.Modified = true;
       m_doc.RaiseModifyAttributes(obj, old, attrs);
@@ -411,9 +412,9 @@ namespace Rhino.DocObjects.Tables
     bool SetMode(RhinoObject obj, ObjectMode? from, ObjectMode to)
     {
       if (obj == null) return false;
-      if (from.HasValue && obj.Attributes.Mode != from.Value) return false;
-      if (obj.Attributes.Mode == to) return false;
-      var attrs = obj.Attributes.Duplicate();
+      if (from.HasValue && obj.m_attributes.Mode != from.Value) return false;
+      if (obj.m_attributes.Mode == to) return false;
+      var attrs = obj.m_attributes.Duplicate();
       attrs.Mode = to;
       return ModifyAttributes(obj, attrs, true);
     }
@@ -425,7 +426,7 @@ namespace Rhino.DocObjects.Tables
       var g = o.Geometry.Duplicate();
       if (!g.Transform(xform)) return Guid.Empty;
       if (deleteOriginal) return Replace(objectId, g) ? objectId : Guid.Empty;
-      var attrs = o.Attributes.Duplicate(); attrs.ObjectId = Guid.Empty;
+      var attrs = o.m_attributes.Duplicate(); attrs.ObjectId = Guid.Empty;
       return Add(g, attrs);
     }
     public Guid Transform(ObjRef objref, Transform xform, bool deleteOriginal) { return objref == null ? Guid.Empty : Transform(objref.ObjectId, xform, deleteOriginal); }
