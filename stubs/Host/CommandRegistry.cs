@@ -21,19 +21,24 @@ namespace Host
       Rhino.RhinoApp.ScriptRunner = RunScript;
     }
 
-    /// <summary>Runs a macro from a command (one command line a line), keeping the items still queued for the caller's prompts.</summary>
+    /// <summary>
+    /// Runs a macro from a command (one command line a line), keeping the items still queued for the caller's prompts.
+    /// A '!' cancels the running command: the items typed ahead for it are dropped and its next prompt reads Esc
+    /// once the macro has run.
+    /// </summary>
     bool RunScript(string script)
     {
       var saved = Rhino.RhinoApp.TakeItems();
-      bool ok = true;
+      bool ok = true, cancel = false;
       try
       {
         foreach (var line in script.Split('\n'))
         {
           var items = Rhino.RhinoApp.SplitItems(line);
+          cancel |= TakeMarkers(items);
           if (items.Count == 0) continue;
           Rhino.RhinoApp.ClearItems();
-          Rhino.RhinoApp.QueueItems(items.Skip(1));
+          Rhino.RhinoApp.QueueItems(items.Skip(1).Select(Answer));
           var result = RunCommand(items[0]);
           ok &= result == "Success" || result == "Nothing";
         }
@@ -41,9 +46,37 @@ namespace Host
       finally
       {
         Rhino.RhinoApp.ClearItems();
-        Rhino.RhinoApp.QueueItems(saved);
+        if (cancel) Rhino.RhinoApp.PostCancelEvent(0);
+        else Rhino.RhinoApp.QueueItems(saved);
       }
       return ok;
+    }
+
+    /// <summary>Takes the marks before a line's command off its items: '!' (cancel what runs first, true) and
+    /// '_NoEcho' (which marks only).</summary>
+    static bool TakeMarkers(List<string> items)
+    {
+      bool cancel = false;
+      while (items.Count > 0)
+      {
+        if (items[0].StartsWith("!"))
+        {
+          cancel = true;
+          items[0] = items[0].Substring(1);
+          if (items[0].Length == 0) items.RemoveAt(0);
+        }
+        else if (string.Equals(items[0].TrimStart('_'), "NoEcho", StringComparison.OrdinalIgnoreCase)) items.RemoveAt(0);
+        else break;
+      }
+      return cancel;
+    }
+
+    /// <summary>An answer as the prompts read it: '_' marks the English name, '_Enter' is Enter.</summary>
+    static string Answer(string item)
+    {
+      if (item.Length < 2 || item[0] != '_') return item;
+      item = item.Substring(1);
+      return string.Equals(item, "Enter", StringComparison.OrdinalIgnoreCase) ? string.Empty : item;
     }
 
     /// <summary>Loads each assembly of the folder that is built against the host API.</summary>
@@ -176,10 +209,11 @@ namespace Host
     public bool RunLine(string line)
     {
       var items = Rhino.RhinoApp.SplitItems(line);
+      TakeMarkers(items);
       if (items.Count == 0) return true;
       var name = items[0];
       Rhino.RhinoApp.ClearItems();
-      Rhino.RhinoApp.QueueItems(items.Skip(1));
+      Rhino.RhinoApp.QueueItems(items.Skip(1).Select(Answer));
       if (string.Equals(name, "Exit", StringComparison.OrdinalIgnoreCase)) return false;
       RunCommand(name);
       // A command that called RhinoApp.Exit ends the host.

@@ -116,6 +116,40 @@ namespace Tests
     }
 
     [Fact]
+    public void LayoutsPanelImportButtonRunsTheHostMacroThatImportsTheFilesLayouts()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Doc.Views.AddPageView("Plan", 420, 297);
+        var path = Path.Combine(Path.GetTempPath(), "layout-" + Guid.NewGuid().ToString("N") + ".3dm");
+        EventHandler<Eto.Headless.ShowingEventArgs> answer = (o, e) =>
+        {
+          if (e.Widget is OpenFileDialog) { e.Handler.Set("FileName", path); e.Result = DialogResult.Ok; }
+        };
+        Eto.Headless.HeadlessPlatform.Showing += answer;
+        try
+        {
+          s.Run("-ExportLayout Plan \"" + path + "\"");
+          var target = new Rhino.RhinoDoc();
+          Rhino.RhinoDoc.ActiveDoc = target;
+          var panel = (Container)Rhino.UI.Panels.GetPanel(global::Commands.Commands.Layouts.LayoutsPanel.PanelId, target.RuntimeSerialNumber);
+          var import = panel.Children.OfType<Rhino.UI.Controls.ImageToolTipButton>().Single(b => b.ToolTip == "Import...");
+          // The button runs "! _NoEcho _ImportLayout", whose dialog asks for the file.
+          typeof(Control).GetMethod("OnMouseUp", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)
+            .Invoke(import, new object[] { new MouseEventArgs(MouseButtons.Primary, Keys.None, Eto.Drawing.PointF.Empty) });
+
+          Assert.Contains("Command ImportLayout: Success", s.Text);
+          Assert.Equal("Plan", target.Views.GetPageViews().Single().PageName);
+        }
+        finally
+        {
+          Eto.Headless.HeadlessPlatform.Showing -= answer;
+          File.Delete(path);
+        }
+      }
+    }
+
+    [Fact]
     public void LayoutsPanelListsTheLayoutsAndItsViewModelAddsAGroup()
     {
       using (var s = new CommandsTests.Session())

@@ -501,4 +501,28 @@ Public Class GrasshopperEditorMenuTests
       If Directory.Exists(folder) Then Directory.Delete(folder)
     End Try
   End Sub
+
+  <Fact>
+  Public Sub ExportHelpRunsTheHostMacroThatExportsTheHelpIntoTheChosenFolder()
+    Dim ed As GH_DocumentEditor = Editor()
+    Dim folder As String = Path.Combine(Path.GetTempPath(), "gh_help_" & Guid.NewGuid().ToString("N"))
+    Directory.CreateDirectory(folder)
+    Dim saved As String = Grasshopper.Instances.Settings.GetValue("Help:ExportFolder", String.Empty)
+    Grasshopper.Instances.Settings.SetValue("Help:ExportFolder", folder)
+    Dim output As New StringWriter()
+    Dim out As TextWriter = Console.Out
+    Try
+      ' The item runs the macro "! _GrasshopperExportHelp"; its folder dialog opens on the last export folder.
+      WhenShown("Browse For Folder", Sub(f) ControlOf(Of Button)(f, Function(b) b.Text.Replace("&", "") = "OK").PerformClick())
+      Console.SetOut(output)
+      Click(ed, "mnuExportHelp")
+      Console.SetOut(out)
+      Assert.Contains("Command GrasshopperExportHelp: success", output.ToString())
+      Assert.Single(Directory.GetFiles(folder, "* Help Summary.htm"))
+    Finally
+      Console.SetOut(out)
+      Grasshopper.Instances.Settings.SetValue("Help:ExportFolder", saved)
+      Directory.Delete(folder, True)
+    End Try
+  End Sub
 End Class
