@@ -165,28 +165,21 @@ Public Class GrasshopperEditorJobsTests
     Try
       Assert.True(Rhino.UI.Panels.IsPanelVisible(id))
       Dim panel As Grasshopper.GUI.RemotePanel.RemoteControlPanel = DirectCast(Rhino.UI.Panels.GetPanel(id), Grasshopper.GUI.RemotePanel.RemoteControlPanel)
-      ' The host docks the panel in a window of its own.
-      Using dock As New Form()
-        dock.Controls.Add(panel)
-        dock.Show()
-        Application.DoEvents()
-        Try
-          Assert.Same(doc, panel.Document)
-          Dim toolbar As ToolStrip = panel.Controls.OfType(Of ToolStrip)().Single()
-          Dim button As Func(Of String, ToolStripItem) = Function(name) toolbar.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Name = name)
-          button("EditModeButton").PerformClick()
-          button("AddGroupButton").PerformClick()
-          Assert.Equal("New Group", doc.RemotePanelLayout.Single().Name)
-          button("PreviewWireframeButton").PerformClick()
-          Assert.Equal(GH_PreviewMode.Wireframe, doc.PreviewMode)
-          Assert.True(DirectCast(button("PreviewWireframeButton"), ToolStripButton).Checked)
-          button("EditModeButton").PerformClick()
-        Finally
-          dock.Controls.Remove(panel)
-        End Try
-      End Using
+      ' The host shows the panel in a window of its own.
+      Assert.True(panel.FindForm().Visible)
+      Assert.Same(doc, panel.Document)
+      Dim toolbar As ToolStrip = panel.Controls.OfType(Of ToolStrip)().Single()
+      Dim button As Func(Of String, ToolStripItem) = Function(name) toolbar.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Name = name)
+      button("EditModeButton").PerformClick()
+      button("AddGroupButton").PerformClick()
+      Assert.Equal("New Group", doc.RemotePanelLayout.Single().Name)
+      button("PreviewWireframeButton").PerformClick()
+      Assert.Equal(GH_PreviewMode.Wireframe, doc.PreviewMode)
+      Assert.True(DirectCast(button("PreviewWireframeButton"), ToolStripButton).Checked)
+      button("EditModeButton").PerformClick()
       M.Click(ed, "mnuRemoteControlPanel")
       Assert.False(Rhino.UI.Panels.IsPanelVisible(id))
+      Assert.False(panel.FindForm().Visible)
     Finally
       Rhino.UI.Panels.ClosePanel(id)
     End Try

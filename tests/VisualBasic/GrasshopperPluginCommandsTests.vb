@@ -322,15 +322,42 @@ Public Class GrasshopperPluginCommandsTests
   End Sub
 
   <Fact>
-  Public Sub PanelOpensTheRemoteControlPanelOfTheActiveDocument()
+  Public Sub PanelShowsThePublishedSliderOfTheOpenedDocumentAndMovesIt()
+    Dim document As New GH_Document()
+    Dim slider As New Grasshopper.Kernel.Special.GH_NumberSlider() With {.NickName = "Count"}
+    document.AddObject(slider, False)
+    Dim group As New Grasshopper.GUI.RemotePanel.RcpGroup() With {.Name = "Inputs"}
+    group.AddItem(slider.PublishRcpItem())
+    document.RemotePanelLayout.Add(group)
+    Dim file As String = Path.Combine(Path.GetTempPath(), "panel_" & Guid.NewGuid().ToString("N") & ".gh")
+    Assert.True(New GH_DocumentIO(document).Save(file))
     Dim id As Guid = GetType(Grasshopper.GUI.RemotePanel.RemoteControlPanel).GUID
-    Assert.True(Rhino.UI.Panels.IsPanelRegistered(id))
     Try
+      Assert.True(Registry.RunLine("-Grasshopper Document Open " & file))
+      Dim opened As Grasshopper.Kernel.Special.GH_NumberSlider = DirectCast(Grasshopper.Instances.ActiveCanvas.Document.FindObject(slider.InstanceGuid, True), Grasshopper.Kernel.Special.GH_NumberSlider)
       Assert.Contains("Command GrasshopperPanel: success", Run("GrasshopperPanel"))
       Assert.True(Rhino.UI.Panels.IsPanelVisible(id))
-      Assert.IsType(Of Grasshopper.GUI.RemotePanel.RemoteControlPanel)(Rhino.UI.Panels.GetPanel(id))
+      ' The host shows the panel in a window of its own; the panel's Load binds the document's layout.
+      Dim panel As Grasshopper.GUI.RemotePanel.RemoteControlPanel = DirectCast(Rhino.UI.Panels.GetPanel(id), Grasshopper.GUI.RemotePanel.RemoteControlPanel)
+      Assert.True(panel.FindForm().Visible)
+      Assert.Same(opened.OnPingDocument(), panel.Document)
+      Dim layout As Grasshopper.GUI.RemotePanel.RcpLayoutControl = All(panel).OfType(Of Grasshopper.GUI.RemotePanel.RcpLayoutControl)().Single()
+      layout.Refresh()
+      Dim item As System.Drawing.Rectangle = panel.Document.RemotePanelLayout.Single().Items.Single().Bounds
+      Assert.True(item.Contains(opened.Slider.Bounds), item.ToString() & " " & opened.Slider.Bounds.ToString())
+      ' Dragging the grip half the rail to the right moves the slider from 0.25 to 0.75.
+      Dim grip As System.Drawing.Point = System.Drawing.Point.Round(New System.Drawing.PointF(opened.Slider.Grip.X + opened.Slider.Grip.Width / 2, opened.Slider.Grip.Y + opened.Slider.Grip.Height / 2))
+      Dim dx As Integer = opened.Slider.Rail.Width \ 2
+      Dim mouse As Action(Of String, Integer) =
+        Sub(name, x) GetType(Control).GetMethod(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(layout, {New MouseEventArgs(MouseButtons.Left, 1, x, grip.Y, 0)})
+      mouse("OnMouseDown", grip.X)
+      mouse("OnMouseMove", grip.X + dx)
+      mouse("OnMouseUp", grip.X + dx)
+      Dim expected As Decimal = Decimal.Round(0.25D + CDec(dx) / opened.Slider.Rail.Width, 3)
+      Assert.Equal(expected, opened.CurrentValue)
     Finally
       Rhino.UI.Panels.ClosePanel(id)
+      System.IO.File.Delete(file)
     End Try
   End Sub
 

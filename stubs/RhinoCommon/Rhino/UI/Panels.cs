@@ -1,5 +1,6 @@
 // Stand-in for the host's dock panel registry: registered panel types are created when opened
-// (one instance per document for per-document panels) and told when they are shown or hidden.
+// (one instance per document for per-document panels) and told when they are shown or hidden;
+// an opened Windows Forms panel is shown in a window of its own (the host's dock bar), hidden when closed.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -13,6 +14,7 @@ namespace Rhino.UI
       public PlugIns.PlugIn PlugIn; public Type Type; public string Caption; public PanelType Kind;
       public readonly Dictionary<uint, object> Instances = new Dictionary<uint, object>();
       public readonly HashSet<uint> Visible = new HashSet<uint>();
+      public readonly Dictionary<uint, System.Windows.Forms.Form> Windows = new Dictionary<uint, System.Windows.Forms.Form>();
     }
     static readonly Dictionary<Guid, Registration> s_panels = new Dictionary<Guid, Registration>();
 
@@ -85,9 +87,31 @@ namespace Rhino.UI
       var panel = GetPanel(panelId, RhinoDoc.ActiveDoc.RuntimeSerialNumber);
       if (r.Visible.Add(sn))
       {
+        ShowWindow(panelId, r, sn, panel as System.Windows.Forms.Control);
         (panel as IPanel)?.PanelShown(RhinoDoc.ActiveDoc.RuntimeSerialNumber, ShowPanelReason.Show);
         Show?.Invoke(null, new PanelEventArgs(panelId, RhinoDoc.ActiveDoc.RuntimeSerialNumber));
       }
+    }
+    /// <summary>Shows the panel's control in its window, made on first use (none for a control placed elsewhere);
+    /// closing the window closes the panel.</summary>
+    static void ShowWindow(Guid panelId, Registration r, uint sn, System.Windows.Forms.Control control)
+    {
+      if (control == null) return;
+      if (!r.Windows.TryGetValue(sn, out var window))
+      {
+        if (control.Parent != null) return;
+        window = new System.Windows.Forms.Form { Text = r.Caption, ShowInTaskbar = false };
+        control.Dock = System.Windows.Forms.DockStyle.Fill;
+        window.Controls.Add(control);
+        window.FormClosing += (s, e) =>
+        {
+          if (e.CloseReason != System.Windows.Forms.CloseReason.UserClosing) return;
+          e.Cancel = true;
+          ClosePanel(panelId);
+        };
+        r.Windows[sn] = window;
+      }
+      window.Show();
     }
     public static Guid OpenPanel(Guid dockBarId, Guid panelId, bool makeSelectedPanel) { OpenPanel(panelId, makeSelectedPanel); return dockBarId; }
     public static void OpenPanel(Type panelType) { OpenPanel(PanelId(panelType)); }
@@ -103,6 +127,7 @@ namespace Rhino.UI
       uint sn = ActiveDocSerial(r);
       if (r.Visible.Remove(sn) && r.Instances.TryGetValue(sn, out var panel))
       {
+        if (r.Windows.TryGetValue(sn, out var window)) window.Hide();
         (panel as IPanel)?.PanelHidden(RhinoDoc.ActiveDoc.RuntimeSerialNumber, ShowPanelReason.Hide);
         Closed?.Invoke(null, new PanelEventArgs(panelId, RhinoDoc.ActiveDoc.RuntimeSerialNumber));
       }
