@@ -47,6 +47,43 @@ namespace Tests
     }
 
     [Fact]
+    public void FilletSrfRecordedWithHistoryFollowsTheWallWhenTheWallMoves()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // The floor lies on the side the wall moves to.
+        var floor = Brep.CreateFromCornerPoints(new Point3d(-10, 0, 0), new Point3d(0, 0, 0), new Point3d(0, 10, 0), new Point3d(-10, 10, 0), 0.001);
+        var wall = Brep.CreateFromCornerPoints(new Point3d(0, 0, 0), new Point3d(0, 10, 0), new Point3d(0, 10, 10), new Point3d(0, 0, 10), 0.001);
+        s.Doc.Objects.AddBrep(floor, new ObjectAttributes { Name = "floor" });
+        var wallId = s.Doc.Objects.AddBrep(wall, new ObjectAttributes { Name = "wall" });
+        try
+        {
+          s.Run("History Record=Yes \"\"");
+          // History is recorded for untrimmed fillets.
+          s.Run("-FilletSrf Trim=No 2 floor wall");
+          var fillet = s.Doc.Objects.Single(o => o.Name == null);
+          Assert.True(fillet.HasHistoryRecord());
+          Assert.All(Corners((Brep)fillet.Geometry), p => Assert.Equal(2, new Point3d(-2, p.Y, 2).DistanceTo(p), 6));
+
+          s.Doc.Objects.Transform(wallId, Transform.Translation(-4, 0, 0), true);
+
+          // Replayed: the ball now rolls about (-6, y, 2), and the fillet keeps its record for the next change.
+          var moved = s.Doc.Objects.FindId(fillet.Id);
+          Assert.All(Corners((Brep)moved.Geometry), p => Assert.Equal(2, new Point3d(-6, p.Y, 2).DistanceTo(p), 6));
+          Assert.True(moved.HasHistoryRecord());
+          // Moved itself, the fillet is no longer what its inputs make: its record goes.
+          s.Doc.Objects.Transform(fillet.Id, Transform.Translation(0, 0, 1), true);
+          Assert.False(s.Doc.Objects.FindId(fillet.Id).HasHistoryRecord());
+        }
+        finally
+        {
+          Rhino.ApplicationSettings.HistorySettings.RecordingEnabled = false;
+          global::Commands.CommandsPlugIn.Instance.Settings.AddChild("FilletSrf").SetBool("Trim", true);
+        }
+      }
+    }
+
+    [Fact]
     public void FilletSrfWithARadiusTooLargeForTheSurfacesFailsAndLeavesThemAlone()
     {
       using (var s = new CommandsTests.Session())

@@ -88,6 +88,8 @@ namespace Rhino.Commands
     protected virtual string CommandContextHelpUrl => null;
     /// <summary>Rebuilds a result from its history record; commands that record history override it.</summary>
     protected virtual bool ReplayHistory(DocObjects.ReplayHistoryData replayData) { return false; }
+    /// <summary>Called by the host when an input of the command's history record changed.</summary>
+    internal bool Replay(DocObjects.ReplayHistoryData replayData) { return ReplayHistory(replayData); }
     /// <summary>Shows the help page of the command with the id.</summary>
     public static void DisplayHelp(Guid commandId) { UI.RhinoHelp.Show("command:" + commandId.ToString("D")); }
   }

@@ -19,11 +19,15 @@ namespace Rhino.DocObjects
     public ObjRef(RhinoDoc doc, Guid id, ComponentIndex componentIndex) : this(doc, id)
     {
       m_component = componentIndex;
-      if (m_object?.Geometry is Brep brep && componentIndex.Index >= 0)
-      {
-        if (componentIndex.ComponentIndexType == ComponentIndexType.BrepEdge && componentIndex.Index < brep.Edges.Count) m_piece = brep.Edges[componentIndex.Index];
-        else if (componentIndex.ComponentIndexType == ComponentIndexType.BrepFace && componentIndex.Index < brep.Faces.Count) m_piece = brep.Faces[componentIndex.Index];
-      }
+      m_piece = PieceOf(m_object, componentIndex);
+    }
+    /// <summary>The edge or face of a brep object at the component index; null for other components.</summary>
+    static GeometryBase PieceOf(RhinoObject obj, ComponentIndex componentIndex)
+    {
+      if (!(obj?.Geometry is Brep brep) || componentIndex.Index < 0) return null;
+      if (componentIndex.ComponentIndexType == ComponentIndexType.BrepEdge && componentIndex.Index < brep.Edges.Count) return brep.Edges[componentIndex.Index];
+      if (componentIndex.ComponentIndexType == ComponentIndexType.BrepFace && componentIndex.Index < brep.Faces.Count) return brep.Faces[componentIndex.Index];
+      return null;
     }
     internal ObjRef(RhinoObject rhinoObject, Point3d selectionPoint) : this(rhinoObject) { m_point = selectionPoint; }
     internal ObjRef(RhinoObject rhinoObject, ComponentIndex index, GeometryBase piece) : this(rhinoObject) { m_component = index; m_piece = piece; }
@@ -34,13 +38,20 @@ namespace Rhino.DocObjects
 
     public Guid ObjectId => m_id;
     public RhinoDoc Document => m_doc;
-    public uint RuntimeSerialNumber => m_object?.RuntimeSerialNumber ?? 0;
-    public RhinoObject Object() { return m_object; }
+    public uint RuntimeSerialNumber => Object()?.RuntimeSerialNumber ?? 0;
+    /// <summary>The object referenced: once it is replaced, the document's object that took its place.</summary>
+    public RhinoObject Object() { return m_object != null && m_object.IsDeleted ? m_doc?.Objects.FindId(m_id) ?? m_object : m_object; }
     public ComponentIndex GeometryComponentIndex => m_component;
     public ObjectType GeometryType => Geometry()?.ObjectType ?? ObjectType.None;
     public Point3d SelectionPoint() { return m_point; }
 
-    public GeometryBase Geometry() { return m_piece ?? m_object?.Geometry; }
+    /// <summary>The piece referenced (taken again from the object that replaced the one picked), or the object's geometry.</summary>
+    public GeometryBase Geometry()
+    {
+      var obj = Object();
+      if (m_piece == null || ReferenceEquals(obj, m_object)) return m_piece ?? obj?.Geometry;
+      return PieceOf(obj, m_component) ?? m_piece;
+    }
     public Curve Curve() { return Geometry() as Curve; }
     public BrepEdge Edge() { return Geometry() as BrepEdge; }
     /// <summary>The face referenced; for a brep of one face, that face.</summary>
@@ -58,7 +69,7 @@ namespace Rhino.DocObjects
     public Geometry.ClippingPlaneSurface ClippingPlaneSurface() { return Geometry() as Geometry.ClippingPlaneSurface; }
     public Geometry.Surface Surface() { return Geometry() as Geometry.Surface; }
     public Geometry.Extrusion Extrusion() { return Geometry() as Geometry.Extrusion; }
-    public Brep Brep() { return (m_object?.Geometry as Brep) ?? (Geometry() as Brep) ?? (Geometry() as Geometry.Surface)?.ToBrep(); }
+    public Brep Brep() { return (Object()?.Geometry as Brep) ?? (Geometry() as Brep) ?? (Geometry() as Geometry.Surface)?.ToBrep(); }
     /// <summary>The surface picked (a brep's first face for a brep) and the parameters closest to the pick point (the middle of its domain when the pick has no point).</summary>
     public Geometry.Surface SurfaceParameter(out double u, out double v)
     {

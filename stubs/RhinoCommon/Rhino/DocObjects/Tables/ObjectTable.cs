@@ -304,13 +304,35 @@ namespace Rhino.DocObjects.Tables
       var obj = RhinoObject.Create(geometry.IsDocumentControlled ? geometry.Duplicate() : geometry);
       obj.Id = old.Id; obj.m_attributes = old.m_attributes; obj.Document = m_doc; obj.m_selected = old.m_selected;
       obj.m_geometry.IsDocumentControlled = true;
+      // a result rebuilt by its history keeps its record; one changed otherwise loses it
+      if (old.m_history != null && (old.CopyHistoryOnReplace || s_replaying.Contains(old.m_history))) obj.m_history = old.m_history;
       int i = m_objects.IndexOf(old);
       old.IsDeleted = true;
       m_objects.Insert(i + 1, obj);
       m_objects.RemoveAt(i);
       m_doc.Modified = true;
       m_doc.RaiseReplace(old, obj);
+      ReplayDependants(obj.Id);
       return true;
+    }
+
+    static readonly List<HistoryRecord> s_replaying = new List<HistoryRecord>();
+    /// <summary>
+    /// When history updates are on, the commands of the objects made from the changed object replay their
+    /// records (each record once, with its results in document order), as the host's history manager does.
+    /// </summary>
+    void ReplayDependants(Guid inputId)
+    {
+      if (!ApplicationSettings.HistorySettings.UpdateEnabled) return;
+      var records = m_objects.Where(o => !o.IsDeleted && o.m_history != null && !s_replaying.Contains(o.m_history) && o.HistoryParents().Contains(inputId))
+        .Select(o => o.m_history).Distinct().ToList();
+      foreach (var record in records)
+      {
+        var results = m_objects.Where(o => !o.IsDeleted && o.m_history == record).ToArray();
+        s_replaying.Add(record);
+        try { record.Command.Replay(new ReplayHistoryData(m_doc, record, results)); }
+        finally { s_replaying.Remove(record); }
+      }
     }
     public bool Replace(ObjRef objref, GeometryBase geometry) { return objref != null && Replace(objref.ObjectId, geometry); }
     /// <summary>A locked object is replaced only when ignoreModes is set.</summary>
@@ -326,7 +348,7 @@ namespace Rhino.DocObjects.Tables
       if (objref == null || newObject == null) return false;
       var old = FindId(objref.ObjectId);
       if (old == null) return false;
-      if (ReferenceEquals(old, newObject)) { m_doc.Modified = true; m_doc.RaiseReplace(old, old); return true; }
+      if (ReferenceEquals(old, newObject)) { m_doc.Modified = true; m_doc.RaiseReplace(old, old); ReplayDependants(old.Id); return true; }
       return Replace(objref.ObjectId, newObject.Geometry);
     }
     public bool Replace(ObjRef objref, Point3d point) { return Replace(objref, new Point(point)); }
