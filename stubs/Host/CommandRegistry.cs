@@ -22,13 +22,14 @@ namespace Host
     }
 
     /// <summary>
-    /// Runs a macro from a command (one command line a line), keeping the items still queued for the caller's prompts.
+    /// Runs a macro from a command (one command line a line) as the command line reads it: each line's command takes
+    /// its own items first, then the items typed ahead; those it leaves stay queued for the caller's prompts.
     /// A '!' cancels the running command: the items typed ahead for it are dropped and its next prompt reads Esc
     /// once the macro has run.
     /// </summary>
     bool RunScript(string script)
     {
-      var saved = Rhino.RhinoApp.TakeItems();
+      var ahead = Rhino.RhinoApp.TakeItems();
       bool ok = true, cancel = false;
       try
       {
@@ -36,18 +37,22 @@ namespace Host
         {
           var items = Rhino.RhinoApp.SplitItems(line);
           cancel |= TakeMarkers(items);
+          if (cancel) ahead.Clear();
           if (items.Count == 0) continue;
           Rhino.RhinoApp.ClearItems();
-          Rhino.RhinoApp.QueueItems(items.Skip(1).Select(Answer));
+          Rhino.RhinoApp.QueueItems(items.Skip(1).Select(Answer).Concat(ahead));
           var result = RunCommand(items[0]);
           ok &= result == "Success" || result == "Nothing";
+          // what is left is the end of the typed-ahead items, or all of them after some of the line's own
+          var left = Rhino.RhinoApp.TakeItems();
+          if (left.Count < ahead.Count) ahead = left;
         }
       }
       finally
       {
         Rhino.RhinoApp.ClearItems();
         if (cancel) Rhino.RhinoApp.PostCancelEvent(0);
-        else Rhino.RhinoApp.QueueItems(saved);
+        else Rhino.RhinoApp.QueueItems(ahead);
       }
       return ok;
     }

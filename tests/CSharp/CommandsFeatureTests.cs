@@ -631,6 +631,22 @@ namespace Tests
     }
 
     [Fact]
+    public void ScriptedPatchFillsAClosedSquareOutline()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("Polygon NumSides=4 2,2,0 4,4,0");
+        // Typed on the command's line: the nested selection run takes the outline, Enter ends the pick and
+        // Enter the picking, the options prompt takes the last Enter.
+        s.Run("-Patch " + s.Doc.Objects.Single().Id + " \"\" \"\" \"\"");
+        var patch = s.Doc.Objects.Select(o => o.Geometry).OfType<Brep>().SingleOrDefault();
+        Assert.True(patch != null, s.Text);
+        Assert.True(patch.Faces[0].IsPlanar());
+        Assert.Equal(16.0, patch.GetArea(), 3);
+      }
+    }
+
+    [Fact]
     public void ScriptedFillSrfFillsTheSquareOfFourLines()
     {
       using (var s = new CommandsTests.Session())
