@@ -43,6 +43,34 @@ Public Class GrasshopperPluginTests
   End Sub
 
   <Fact>
+  Public Sub RibbonListsTheKernelInputsGraphsAndGeometryParamsUnderEnglishNames()
+    Assert.True(Registry.RunLine("Grasshopper"))
+    Try
+      Dim ribbon As Grasshopper.GUI.Ribbon.GH_Ribbon = Grasshopper.Instances.DocumentEditor.Controls.OfType(Of Grasshopper.GUI.Ribbon.GH_Ribbon)().Single()
+      ' Tab, panel and name of the ribbon item of each component id.
+      Dim listed = Function(id As String) String.Join(" ",
+        From tab In ribbon.Tabs From panel In tab.Panels From item In panel.AllItems
+        Where item.Proxy.Guid = New Guid(id) Select tab.NameFull & "/" & panel.Name & "/" & item.Proxy.Desc.Name)
+      Assert.Equal("Params/Input/Image Sampler", listed("D69A3494-785B-4beb-969B-D2373F65ABFD"))
+      Assert.Equal("Params/Input/Colour Picker", listed("339C0EE1-CF11-444f-8E10-65C9150EA755"))
+      Assert.Equal("Params/Input/Colour Wheel", listed("51A2EDE9-8F8C-4fdf-A375-999C2062EAB7"))
+      Assert.Equal("Params/Input/Boolean Toggle", listed("2E78987B-9DFB-42a2-8B76-3923AC8BD91A"))
+      Assert.Equal("Display/Graphs/Bar Graph", listed("E1905A16-DA43-4705-BD65-41D34328C4E6"))
+      Assert.Equal("Params/Geometry/Mesh Face", listed("E02B3DA5-543A-46ac-A867-0BA6B0A524DE"))
+      Assert.Equal("Params/Geometry/Ordinate Dimension", listed("b23c41cf-6b36-46f1-9843-bcc0d9d69301"))
+      Assert.Equal("Params/Geometry/Radial Dimension", listed("9B1495A1-6C40-447A-B8FB-60B7EA71B47F"))
+      Assert.Equal("Params/Geometry/Annotation Dot", listed("2773c606-0a71-46d2-9921-e63e22e09e3b"))
+      Assert.Equal("Params/Geometry/Text Entity", listed("79A2EB73-658A-41A1-99E6-C12FE3357DE0"))
+      Assert.Equal("Params/Geometry/Geometry", listed("AC2BC2CB-70FB-4dd5-9C78-7E1EA97FE278"))
+      Assert.Equal("Params/Geometry/Group", listed("B0851FC0-AB55-47d8-BDDA-CC6306A40176"))
+      ' No tab carries a translated name.
+      Assert.Empty(ribbon.Tabs.Where(Function(t) t.NameFull.Any(Function(c) AscW(c) >= &H3000)).Select(Function(t) t.NameFull))
+    Finally
+      Assert.True(Registry.RunLine("-Grasshopper Window Hide"))
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub PreferencesShowEveryPageBesideTheEditor()
     Assert.True(Registry.RunLine("-Grasshopper Window Show"))
     Dim editor As Grasshopper.GUI.GH_DocumentEditor = Grasshopper.Instances.DocumentEditor

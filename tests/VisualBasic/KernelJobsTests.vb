@@ -319,6 +319,20 @@ Public Class KernelJobsTests
   End Sub
 
   <Fact>
+  Public Sub AnnotationParamMenusOfferNoCollectionManager()
+    Dim document As New GH_Document()
+    Dim params As IGH_Param() = {Place(Of Param_TextDot)(document), Place(Of Param_TextEntity)(document), Place(Of Param_OrdinateDimension)(document), Place(Of Param_RadialDimension)(document)}
+    For Each param As IGH_Param In params
+      Using menu As New System.Windows.Forms.ContextMenuStrip()
+        param.AppendMenuItems(menu)
+        Dim texts As String() = menu.Items.Cast(Of System.Windows.Forms.ToolStripItem)().Select(Function(i) i.Text).ToArray()
+        Assert.Contains("Extract parameter", texts)
+        Assert.DoesNotContain(texts, Function(t) t.StartsWith("Manage"))
+      End Using
+    Next
+  End Sub
+
+  <Fact>
   Public Sub SpecialObjectsGiveTheirValues()
     Dim document As New GH_Document() With {.Enabled = True}
     Dim slider As GH_NumberSlider = Place(Of GH_NumberSlider)(document)

@@ -156,7 +156,7 @@ Namespace Grasshopper.Kernel.Parameters
 
 #Region " IGH_PreviewObject Members "
     Private m_hidden As Boolean = False
-    Public Property Hidden() As Boolean
+    Public Property Hidden() As Boolean Implements IGH_PreviewObject.Hidden
       Get
         Return m_hidden
       End Get
@@ -164,12 +164,12 @@ Namespace Grasshopper.Kernel.Parameters
         m_hidden = Value
       End Set
     End Property
-    Public ReadOnly Property IsPreviewCapable() As Boolean
+    Public ReadOnly Property IsPreviewCapable() As Boolean Implements IGH_PreviewObject.IsPreviewCapable
       Get
         Return True
       End Get
     End Property
-    Public ReadOnly Property ClippingBox() As BoundingBox
+    Public ReadOnly Property ClippingBox() As BoundingBox Implements IGH_PreviewObject.ClippingBox
       Get
         Return Preview_ComputeClippingBox()
       End Get
@@ -195,7 +195,7 @@ Namespace Grasshopper.Kernel.Parameters
     ''' <summary>
     ''' Baking is offered only when the data tree is not empty.
     ''' </summary>
-    Public ReadOnly Property IsBakeCapable() As Boolean
+    Public ReadOnly Property IsBakeCapable() As Boolean Implements IGH_BakeAwareObject.IsBakeCapable
       Get
         Return Not m_data.IsEmpty
       End Get

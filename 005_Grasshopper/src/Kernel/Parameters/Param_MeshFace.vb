@@ -100,7 +100,7 @@ Namespace Grasshopper.Kernel.Parameters
       Dim face As GH_MeshFace = Nothing
       ' This check only colours the text while typing and stores nothing. It uses other conversion
       ' flags than the Enter handler, so the colour and the result stored on Enter can differ.
-      If GH_Convert.ToGHMeshFace(text, GH_Conversion.Primary Or GH_Conversion.Mutable, face) Then
+      If GH_Convert.ToGHMeshFace(text, GH_Conversion.Primary, face) Then
         DirectCast(sender.TextBoxItem, ToolStripControlHost).ForeColor = SystemColors.WindowText
       Else
         DirectCast(sender.TextBoxItem, ToolStripControlHost).ForeColor = Color.Red

@@ -46,6 +46,11 @@ Namespace Grasshopper.Kernel.Parameters
       ' A pick that yields zero ordinate dimensions also counts as cancel.
       Return If(values Is Nothing OrElse values.Count = 0, GH_GetterResult.cancel, GH_GetterResult.success)
     End Function
+    ''' <summary>
+    ''' Left empty so the base class adds no collection-management item to this parameter's menu.
+    ''' </summary>
+    Protected Overrides Sub Menu_AppendManageCollection(ByVal menu As ToolStripDropDown)
+    End Sub
 #End Region
 
     Public Overrides ReadOnly Property ComponentGuid() As Guid
@@ -79,7 +84,8 @@ Namespace Grasshopper.Kernel.Parameters
     End Function
 
 #Region "OrdinateDimension Preview"
-    Public Property Hidden() As Boolean
+    Private _hidden As Boolean
+    Public Property Hidden() As Boolean Implements IGH_PreviewObject.Hidden
       Get
         Return _hidden
       End Get
@@ -88,13 +94,13 @@ Namespace Grasshopper.Kernel.Parameters
       End Set
     End Property
 
-    Public ReadOnly Property IsPreviewCapable() As Boolean
+    Public ReadOnly Property IsPreviewCapable() As Boolean Implements IGH_PreviewObject.IsPreviewCapable
       Get
         Return True
       End Get
     End Property
 
-    Public ReadOnly Property ClippingBox() As BoundingBox
+    Public ReadOnly Property ClippingBox() As BoundingBox Implements IGH_PreviewObject.ClippingBox
       Get
         Return Preview_ComputeClippingBox()
       End Get
@@ -118,7 +124,7 @@ Namespace Grasshopper.Kernel.Parameters
 
 #End Region
 
-    Public ReadOnly Property IsBakeCapable As Boolean
+    Public ReadOnly Property IsBakeCapable As Boolean Implements IGH_BakeAwareObject.IsBakeCapable
       Get
         ' False for an empty parameter, so nothing is offered for baking.
         Return Not m_data.IsEmpty

@@ -44,7 +44,7 @@ Namespace Grasshopper.Kernel.Parameters
     ''' </summary>
     Protected Overrides Function PreferredCast(data As Object) As GH_RadialDimension
       If TypeOf data Is RadialDimension Then
-        Return New GH_RadialDimension(data)
+        Return New GH_RadialDimension(DirectCast(data, RadialDimension))
       End If
 
       Return Nothing
@@ -72,6 +72,11 @@ Namespace Grasshopper.Kernel.Parameters
       End If
 
     End Function
+    ''' <summary>
+    ''' Left empty so the base class adds no collection-management item to this parameter's menu.
+    ''' </summary>
+    Protected Overrides Sub Menu_AppendManageCollection(ByVal menu As ToolStripDropDown)
+    End Sub
 
 #End Region
 

@@ -42,7 +42,7 @@ Namespace Grasshopper.Kernel.Parameters
     ''' </summary>
     Protected Overrides Function PreferredCast(data As Object) As GH_TextDot
       If TypeOf data Is TextDot Then
-        Return New GH_TextDot(data)
+        Return New GH_TextDot(DirectCast(data, TextDot))
       End If
 
       Return Nothing
@@ -70,6 +70,11 @@ Namespace Grasshopper.Kernel.Parameters
       End If
 
     End Function
+    ''' <summary>
+    ''' Left empty so the base class adds no collection-management item to this parameter's menu.
+    ''' </summary>
+    Protected Overrides Sub Menu_AppendManageCollection(ByVal menu As ToolStripDropDown)
+    End Sub
 
 #End Region
 

@@ -69,6 +69,11 @@ Namespace Grasshopper.Kernel.Parameters
       End If
 
     End Function
+    ''' <summary>
+    ''' Left empty so the base class adds no collection-management item to this parameter's menu.
+    ''' </summary>
+    Protected Overrides Sub Menu_AppendManageCollection(ByVal menu As ToolStripDropDown)
+    End Sub
 
 #End Region
 

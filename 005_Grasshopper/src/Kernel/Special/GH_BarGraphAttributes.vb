@@ -312,7 +312,7 @@ Namespace Grasshopper.Kernel.Special
 
         ' For example, 0.025 gives "2.5%".
         Dim text As String = String.Format("{0}%", Math.Round(series(i) * 100, 1))
-        Dim bx As Size = GH_FontServer.MeasureString(text, GH_FontServer.ConsoleSmallAdjusted)
+        Dim bx As SizeF = GH_FontServer.MeasureString(text, GH_FontServer.ConsoleSmallAdjusted)
         ' Labels are right-aligned against the left edge of the graph and never start above
         ' Bounds.Top.
         canvas.Graphics.DrawString(text, GH_FontServer.ConsoleSmallAdjusted, cblc, rec.Left - bx.Width, Math.Max((y - (bx.Height * 0.5F)), Bounds.Top))
@@ -336,7 +336,7 @@ Namespace Grasshopper.Kernel.Special
       min = String.Format("{0:0.0####}", Math.Round(Owner.Bars(Owner.Bars.Count - 1).m_max, 4))
       If min.Length > 10 Then min = Math.Round(Owner.Bars(Owner.Bars.Count - 1).m_max, 4).ToString()
 
-      Dim bxs As Size = GH_FontServer.MeasureString(min, GH_FontServer.ConsoleSmallAdjusted)
+      Dim bxs As SizeF = GH_FontServer.MeasureString(min, GH_FontServer.ConsoleSmallAdjusted)
       canvas.Graphics.DrawString(min, GH_FontServer.ConsoleSmallAdjusted, cblc, rec.Right - bxs.Width, rec.Bottom + 2)
 
       cblc.Dispose()

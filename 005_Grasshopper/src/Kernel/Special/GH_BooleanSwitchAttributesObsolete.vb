@@ -50,7 +50,7 @@ Namespace Grasshopper.Kernel.Special
     End Sub
 
     Protected Overrides Sub Layout()
-      Dim textSize As Size = GH_FontServer.MeasureString(Owner.NickName, GH_FontServer.Standard)
+      Dim textSize As SizeF = GH_FontServer.MeasureString(Owner.NickName, GH_FontServer.Standard)
       ' Width is max(20, text + 10) + 40. For example, text 60 wide gives bounds 110 by 20. The 40
       ' must match the switch area in PrepareForRender.
       Bounds = New RectangleF(Pivot.X, Pivot.Y, Math.Max(20.0F, textSize.Width + 10.0F) + 40.0F, 20.0F)

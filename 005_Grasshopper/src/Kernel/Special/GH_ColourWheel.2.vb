@@ -18,7 +18,7 @@ Namespace Grasshopper.Kernel.Special
     Public Sub New(owner As GH_ColourWheel)
       MyBase.New(owner)
       m_recordUndo = False
-      Me.Pivot = New Point(0, 0)
+      Me.Pivot = PointF.Empty
       Me.Bounds = New Rectangle(-100, -100, 200, 200)
     End Sub
 

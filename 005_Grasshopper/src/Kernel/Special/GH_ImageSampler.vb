@@ -178,7 +178,7 @@ Namespace Grasshopper.Kernel.Special
       Finally
         ' The unlock sits in Finally so that an exception during sampling cannot leave Image
         ' returning Nothing for good.
-        bmp?.Release()
+        bmp?.Release(False)
         bmp = Nothing
         m_bitsLocked = False
       End Try
