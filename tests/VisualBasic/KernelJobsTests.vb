@@ -442,6 +442,23 @@ Public Class KernelJobsTests
   End Sub
 
   <Fact>
+  Public Sub DomainsTypedIntoParamsAreSavedAndLoadedBack()
+    Dim document As New GH_Document()
+    Dim domain As Param_Interval = Place(Of Param_Interval)(document)
+    domain.PersistentData.Append(New GH_Interval(New Interval(2.5, -4)))
+    Dim file As String = Path.Combine(Path.GetTempPath(), "kernel_" & Guid.NewGuid().ToString("N") & ".ghx")
+    Try
+      Assert.True(New GH_DocumentIO(document).Save(file))
+      Dim reader As New GH_DocumentIO()
+      Assert.True(reader.Open(file))
+      Dim opened As Param_Interval = DirectCast(reader.Document.FindObject(domain.InstanceGuid, True), Param_Interval)
+      Assert.Equal(New Interval(2.5, -4), opened.PersistentData.FirstItem(False).Value)
+    Finally
+      If IO.File.Exists(file) Then IO.File.Delete(file)
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub TimerExpiresItsTargetsForTheNextSolution()
     Dim document As New GH_Document() With {.Enabled = True}
     Dim source As Param_GenericObject = Tree(document, "0=1")

@@ -25,6 +25,17 @@ Public Class RhinocerosModelTests
   End Function
 
   <Fact>
+  Public Sub UnnamedEarthLocationAndTextureMappingAreReadFromTheHost()
+    Dim host As RhinoDoc = NewHostDocument()
+    host.EarthAnchorPoint = New EarthAnchorPoint() With {.EarthBasepointLatitude = 47.5, .EarthBasepointLongitude = -122.25}
+    Dim location As New ModelEarthAnchorPoint(host.EarthAnchorPoint)
+    Assert.Equal(47.5, location.Latitude.Value)
+    Dim plane As Rhino.Render.TextureMapping = Rhino.Render.TextureMapping.CreatePlaneMapping(Rhino.Geometry.Plane.WorldXY, New Interval(0, 1), New Interval(0, 1), New Interval(0, 1))
+    Dim mapping As New Grasshopper.Rhinoceros.Render.ModelTextureMapping(plane)
+    Assert.Equal(Rhino.Render.TextureMappingType.PlaneMapping, mapping.ToAttributes().MappingType.Value)
+  End Sub
+
+  <Fact>
   Public Sub LinetypeIsBakedIntoTheHostTableAndReadBackFromAnObjectUsingIt()
     Dim host As RhinoDoc = NewHostDocument()
     Dim linetypes As New Param_ModelLinetype()

@@ -355,6 +355,17 @@ Namespace Grasshopper.Kernel.Types
       writer.SetInterval1D("Interval", New GH_Interval1D(m_value(0), m_value(1)))
       Return True
     End Function
+
+    ''' <summary>
+    ''' Reads the Interval value that Write stored under "Interval".
+    ''' </summary>
+    Public Overrides Function Read(reader As GH_IReader) As Boolean
+      Dim itv As GH_Interval1D = reader.GetInterval1D("Interval")
+      ' Bound a becomes T0 and b becomes T1 unchanged, so a decreasing interval is restored as it
+      ' was written.
+      m_value = New Interval(itv.a, itv.b)
+      Return True
+    End Function
 #End Region
 
 #Region "IGH_GooProxy"

@@ -319,6 +319,16 @@ Namespace Grasshopper.Rhinoceros.Model
 #Region "ModelData"
     Public NotInheritable Class Attributes : Inherits ModelContent.Attributes
 
+      ''' <summary>
+      ''' A default name is invalid. An empty name is accepted, so the document's unnamed earth anchor
+      ''' can be read.
+      ''' </summary>
+      Protected Friend Overrides Function IsValidContentName(value As ModelContentName, parent As Boolean?) As Boolean
+        If value.IsDefault Then Return False
+        If value.IsEmpty Then Return True
+        Return MyBase.IsValidContentName(value, parent)
+      End Function
+
 #Region "IToString"
       ''' <summary>
       ''' Uses Name, else Notes, followed by " : ". DMS coordinates are added only when both

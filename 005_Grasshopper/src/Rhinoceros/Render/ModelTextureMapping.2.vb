@@ -22,6 +22,16 @@ Namespace Grasshopper.Rhinoceros.Render
       Implements IEquatable(Of Attributes), IEquivatable(Of Attributes)
 
       ''' <summary>
+      ''' The default name is rejected and an empty name is accepted before the base rules apply, so
+      ''' unnamed mappings can be read.
+      ''' </summary>
+      Protected Friend Overrides Function IsValidContentName(value As ModelContentName, parent As Boolean?) As Boolean
+        If value.IsDefault Then Return False
+        If value.IsEmpty Then Return True
+        Return MyBase.IsValidContentName(value, parent)
+      End Function
+
+      ''' <summary>
       ''' Gets or sets the texture mapping type
       ''' </summary>
       Public Property MappingType() As Rhino.Render.TextureMappingType?
