@@ -319,6 +319,20 @@ Public Class KernelJobsTests
   End Sub
 
   <Fact>
+  Public Sub AnnotationParamMenusOfferNoCollectionManager()
+    Dim document As New GH_Document()
+    Dim params As IGH_Param() = {Place(Of Param_TextDot)(document), Place(Of Param_TextEntity)(document), Place(Of Param_OrdinateDimension)(document), Place(Of Param_RadialDimension)(document)}
+    For Each param As IGH_Param In params
+      Using menu As New System.Windows.Forms.ContextMenuStrip()
+        param.AppendMenuItems(menu)
+        Dim texts As String() = menu.Items.Cast(Of System.Windows.Forms.ToolStripItem)().Select(Function(i) i.Text).ToArray()
+        Assert.Contains("Extract parameter", texts)
+        Assert.DoesNotContain(texts, Function(t) t.StartsWith("Manage"))
+      End Using
+    Next
+  End Sub
+
+  <Fact>
   Public Sub SpecialObjectsGiveTheirValues()
     Dim document As New GH_Document() With {.Enabled = True}
     Dim slider As GH_NumberSlider = Place(Of GH_NumberSlider)(document)
@@ -422,6 +436,23 @@ Public Class KernelJobsTests
       Dim openedTimer As GH_Timer = DirectCast(find(timer), GH_Timer)
       Assert.Equal(250, openedTimer.Interval)
       Assert.Same(find(slider), openedTimer.Target(0))
+    Finally
+      If IO.File.Exists(file) Then IO.File.Delete(file)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub DomainsTypedIntoParamsAreSavedAndLoadedBack()
+    Dim document As New GH_Document()
+    Dim domain As Param_Interval = Place(Of Param_Interval)(document)
+    domain.PersistentData.Append(New GH_Interval(New Interval(2.5, -4)))
+    Dim file As String = Path.Combine(Path.GetTempPath(), "kernel_" & Guid.NewGuid().ToString("N") & ".ghx")
+    Try
+      Assert.True(New GH_DocumentIO(document).Save(file))
+      Dim reader As New GH_DocumentIO()
+      Assert.True(reader.Open(file))
+      Dim opened As Param_Interval = DirectCast(reader.Document.FindObject(domain.InstanceGuid, True), Param_Interval)
+      Assert.Equal(New Interval(2.5, -4), opened.PersistentData.FirstItem(False).Value)
     Finally
       If IO.File.Exists(file) Then IO.File.Delete(file)
     End Try
