@@ -98,8 +98,10 @@ namespace Rhino.DocObjects
       }
       set { m_edited_attributes = value; }
     }
+    /// <summary>A change the object makes to its own attributes, made to the copy handed out for editing too.</summary>
+    void ChangeAttributes(Action<ObjectAttributes> change) { change(m_attributes); if (m_edited_attributes != null) change(m_edited_attributes); }
     public virtual ObjectType ObjectType => m_geometry?.ObjectType ?? ObjectType.None;
-    public override string Name { get { return m_attributes?.Name; } set { if (m_attributes != null) m_attributes.Name = value; } }
+    public override string Name { get { return m_attributes?.Name; } set { if (m_attributes != null) ChangeAttributes(a => a.Name = value); } }
     public override bool IsHidden => m_attributes != null && m_attributes.Mode == ObjectMode.Hidden;
     public override bool IsLocked => m_attributes != null && m_attributes.Mode == ObjectMode.Locked;
     public bool IsNormal => m_attributes == null || m_attributes.Mode == ObjectMode.Normal;
@@ -329,12 +331,11 @@ namespace Rhino.DocObjects
       {
         var doc = Document;
         if (doc == null || m_attributes == null) return;
-        if (value == null) { m_attributes.MaterialIndex = -1; return; }
+        if (value == null) { ChangeAttributes(a => a.MaterialIndex = -1); return; }
         if (doc.RenderMaterials.Find(value.Id) == null) doc.RenderMaterials.Add(value);
         var m = value.ToMaterial(Render.RenderTexture.TextureGeneration.Skip);
         int index = doc.Materials.Add(m);
-        m_attributes.MaterialIndex = index;
-        m_attributes.MaterialSource = ObjectMaterialSource.MaterialFromObject;
+        ChangeAttributes(a => { a.MaterialIndex = index; a.MaterialSource = ObjectMaterialSource.MaterialFromObject; });
       }
     }
     /// <summary>The gumball frame the object gets with the gumball's current alignment (world): world axes at the centre of its box.</summary>
