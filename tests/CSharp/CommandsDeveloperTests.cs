@@ -158,6 +158,7 @@ namespace Tests
         s.Run("-TestMCatenary Mode=Length 0,0,0 10,0,0 \"\" 15");
         var hung = s.Doc.Objects.OfType<CurveObject>().Last().CurveGeometry;
         Assert.Equal(15, hung.GetLength(), 2);
+        Assert.Matches(@"Approximate achieved tolerance = \d", s.Text);
       }
     }
 

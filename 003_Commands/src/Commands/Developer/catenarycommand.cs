@@ -457,7 +457,7 @@ namespace Commands.Commands.Developer
 
       //Approximate the achieved tolerance
       if (tolerance > 0)
-        RhinoApp.WriteLine(Localization.LocalizeString("Approximate achieved tolerance = %g\n",196), tolerance);
+        RhinoApp.WriteLine(Localization.LocalizeString("Approximate achieved tolerance = {0}\n",196), tolerance);
 
       return Result.Success;
     }
