@@ -90,8 +90,18 @@ namespace TelteRa.CloudZoo
     /// <summary>When the lease expires.</summary>
     [JsonIgnore] public DateTime? Exp => Time("exp");
 
-    /// <summary>A lease is valid while its token can be read, names its product and has not expired.</summary>
-    [JsonIgnore] public bool IsValid => _claims != null && ProductId != Guid.Empty && Iat.HasValue && Exp.HasValue && Exp.Value > DateTime.UtcNow;
+    /// <summary>
+    /// A lease is valid while its signature verifies, its token names its product and it has not
+    /// expired.
+    /// </summary>
+    [JsonIgnore] public bool IsValid => SignatureVerifies && _claims != null && ProductId != Guid.Empty && Iat.HasValue && Exp.HasValue && Exp.Value > DateTime.UtcNow;
+
+    /// <summary>
+    /// The licensing service signs each lease (the token's third part) with its own key, and only
+    /// that service's key verifies the signature. This program holds no such key, so no signature
+    /// verifies: no lease, issued or read from the store, counts as valid here.
+    /// </summary>
+    static bool SignatureVerifies => false;
 
     /// <summary>
     /// Equal leases have the same token and version; with compareErrorMetadata the state and the
