@@ -1,6 +1,11 @@
 using System;
 using System.IO;
+using System.IO.Compression;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading.Tasks;
 using Microsoft.CodeAnalysis;
 using Microsoft.CodeAnalysis.CSharp;
 using NuGet.Packaging;
@@ -78,6 +83,90 @@ namespace Tests
         NuGetEnvirons.User.UseOnlineRepository = online;
         NuGetEnvirons.User.SetSearchPaths(paths);
       }
+    }
+
+    /// <summary>
+    /// A port on this machine that nothing listens at.
+    /// </summary>
+    static int FreePort()
+    {
+      var listener = new TcpListener(IPAddress.Loopback, 0);
+      listener.Start();
+      int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+      listener.Stop();
+      return port;
+    }
+
+    /// <summary>
+    /// Runs a Python 3 script with a requirement, its packages asked of the index at indexUrl.
+    /// </summary>
+    static RunContext RunWithIndex(string indexUrl, string text)
+    {
+      var index = PythonEnvirons.User.IndexUrl;
+      try
+      {
+        PythonEnvirons.User.IndexUrl = indexUrl;
+        var code = RhinoCode.CreateCode(text);
+        code.Outputs.Add("c");
+        var context = new RunContext("test");
+        context.Outputs.Set("c");
+        code.Run(context);
+        return context;
+      }
+      finally
+      {
+        PythonEnvirons.User.IndexUrl = index;
+      }
+    }
+
+    [Fact]
+    public void PythonRequirementIsInstalledFromTheIndex()
+    {
+      // A package index on this machine serving one pure Python wheel.
+      var wheel = new MemoryStream();
+      using (var zip = new ZipArchive(wheel, ZipArchiveMode.Create, true))
+      {
+        using (var w = new StreamWriter(zip.CreateEntry("greeting/__init__.py").Open()))
+          w.Write("def hello(name): return 'Hello ' + name\n");
+        using (var w = new StreamWriter(zip.CreateEntry("greeting-1.0.dist-info/METADATA").Open()))
+          w.Write("Metadata-Version: 2.1\nName: greeting\nVersion: 1.0\n");
+      }
+      PythonEnvirons.User.RemovePackages(new[] { new PythonPackageSpec("greeting") });
+      int port = FreePort();
+      using (var server = new HttpListener())
+      {
+        server.Prefixes.Add($"http://127.0.0.1:{port}/");
+        server.Start();
+        Task.Run(() =>
+        {
+          while (server.IsListening)
+          {
+            var request = server.GetContext();
+            var body = request.Request.Url.AbsolutePath == "/simple/greeting/" ? Encoding.UTF8.GetBytes("<a href=\"greeting-1.0-py3-none-any.whl\">greeting-1.0-py3-none-any.whl</a>")
+              : request.Request.Url.AbsolutePath == "/simple/greeting/greeting-1.0-py3-none-any.whl" ? wheel.ToArray() : null;
+            request.Response.StatusCode = body is null ? 404 : 200;
+            request.Response.Close(body ?? new byte[0], false);
+          }
+        });
+
+        var context = RunWithIndex($"http://127.0.0.1:{port}/simple/", "#! python 3\n# r: greeting==1.0\nimport greeting\nc = greeting.hello('script')\n");
+
+        Assert.Equal("Hello script", context.Outputs.Get("c"));
+        Assert.True(PythonEnvirons.User.Contains(new PythonPackageSpec("greeting==1.0")));
+        // A package the index does not hold fails the run, naming it.
+        var missing = Assert.ThrowsAny<Exception>(() => RunWithIndex($"http://127.0.0.1:{port}/simple/", "#! python 3\n# r: nosuchpackage\nc = 1\n"));
+        Assert.Contains("Package nosuchpackage was not found", missing.Message);
+      }
+    }
+
+    [Fact]
+    public void PythonRequirementNoIndexReachesFailsTheRunNamingIt()
+    {
+      // Nothing listens at the index's address: the request is refused at once.
+      var error = Assert.ThrowsAny<Exception>(() => RunWithIndex($"http://127.0.0.1:{FreePort()}/simple/", "#! python 3\n# r: nosuchpackage==1.0\nc = 1\n"));
+
+      Assert.StartsWith("Package nosuchpackage==1.0", error.Message);
+      Assert.Contains("could not be fetched from the package index", error.Message);
     }
   }
 }

@@ -38,6 +38,10 @@ namespace Rhino.Runtime.Code.Environments
     /// 'r' and its whitespace directly.
     /// </summary>
     protected static readonly Regex s_environParser = new(@"^(\/\/|\#)\s*r\s+\""(?:(?<environ>.{2,}?)\:\s+)?(?<spec>.+)\""");
+    /// <summary>
+    /// Python's requirement comment, '# r: name==version, other', names Python packages.
+    /// </summary>
+    protected static readonly Regex s_pythonRequirementParser = new(@"^\#\s*r\s*:\s*(?<spec>.+)$");
 
     public PackageSpecifierByText() : base(PackageSpecifierResult.Empty)
     {
@@ -276,6 +280,13 @@ namespace Rhino.Runtime.Code.Environments
       pkgSpecText = null;
 
       if (string.IsNullOrEmpty(line)) return false;
+
+      if (s_pythonRequirementParser.Match(line) is { Success: true } requirement)
+      {
+        environSpec = new EnvironsSpec(PythonEnvirons.User.Id.Taxon.OfFamily);
+        pkgSpecText = requirement.Groups["spec"].Value;
+        return true;
+      }
 
       var directiveMatch = s_environParser.Match(line);
       if (directiveMatch.Success)

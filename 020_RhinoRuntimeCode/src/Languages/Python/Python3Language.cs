@@ -6,6 +6,8 @@ using System.Text.RegularExpressions;
 
 using Python.Runtime;
 
+using Rhino.Runtime.Code.Environments;
+
 namespace Rhino.Runtime.Code.Languages.Python
 {
   /// <summary>
@@ -52,6 +54,12 @@ namespace Rhino.Runtime.Code.Languages.Python
       lock (registry)
         if (registry.OfIdentity(language.Id) is null)
           registry.Register(language);
+
+      // The packages a Python script requires come from the Python package index.
+      PythonEnvirons.User.PythonVersion = version;
+      lock (RhinoCode.PackageEnvirons)
+        if (RhinoCode.PackageEnvirons.OfIdentity(PythonEnvirons.User.Id) is null)
+          RhinoCode.PackageEnvirons.Register(PythonEnvirons.User);
       return true;
     }
 
@@ -86,7 +94,8 @@ namespace Rhino.Runtime.Code.Languages.Python
     }
 
     /// <summary>
-    /// Starts the interpreter once for the process; any thread may then take the lock.
+    /// Starts the interpreter once for the process, with the installed packages on its path; any
+    /// thread may then take the lock.
     /// </summary>
     internal void EnsureStarted()
     {
@@ -99,6 +108,8 @@ namespace Rhino.Runtime.Code.Languages.Python
         {
           global::Python.Runtime.Runtime.PythonDLL = LibraryPath;
           PythonEngine.Initialize();
+          using (var sys = Py.Import("sys"))
+            sys.GetAttr("path").InvokeMethod("insert", new PyInt(0), new PyString(PythonEnvirons.User.Shared.Location));
           PythonEngine.BeginAllowThreads();
         }
         s_started = true;
@@ -113,6 +124,7 @@ namespace Rhino.Runtime.Code.Languages.Python
     };
 
     public override LanguageIdentity Id => m_id;
+    public override IEnvirons Environs => PythonEnvirons.User;
     public override IEnumerable<ILanguageSpecifier> Specifiers => s_specifiers;
     public override Python3Code CreateCode() => new Python3Code(this);
     public override LanguageStoredLibrary CreateLibrary(Uri uri) => LanguageStoredLibrary.Empty;
