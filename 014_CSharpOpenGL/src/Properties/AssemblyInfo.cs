@@ -1,4 +1,5 @@
 using System.Runtime.CompilerServices;
 
-// The OpenGL wrapper is internal; the tests drive it directly.
+// The OpenGL wrapper is internal; the tests and its example drive it directly.
 [assembly: InternalsVisibleTo("Tests.CSharp")]
+[assembly: InternalsVisibleTo("Examples")]

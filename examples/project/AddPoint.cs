@@ -1,0 +1,2 @@
+// #! csharp
+Rhino.RhinoDoc.ActiveDoc.Objects.AddPoint(1, 2, 3);
