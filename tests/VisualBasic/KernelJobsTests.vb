@@ -843,9 +843,31 @@ Public Class KernelJobsHostTests
     End Try
   End Sub
 
-  Private Shared Sub Click(ByVal param As IGH_Param, ByVal text As String)
+  <Fact>
+  Public Sub ComponentMenuPreviewsAndBakesItsOutputPointsIntoTheHostDocument()
+    Dim host As New Rhino.RhinoDoc()
+    Rhino.RhinoDoc.ActiveDoc = host
+    Dim document As New GH_Document() With {.Enabled = True}
+    ' Pull Point: (2,1,0) pulled onto the x axis gives (2,0,0).
+    Dim pull As IGH_Component = DirectCast(s_server.EmitObject(New Guid("{902289DA-28DC-454B-98D4-B8F8AA234516}")), IGH_Component)
+    document.AddObject(pull, False)
+    DirectCast(pull.Params.Input(0), Param_Point).PersistentData.Append(New GH_Point(New Point3d(2, 1, 0)))
+    DirectCast(pull.Params.Input(1), Param_Geometry).PersistentData.Append(New GH_Curve(New LineCurve(New Point3d(0, 0, 0), New Point3d(10, 0, 0))))
+    document.NewSolution(False)
+
+    ' Preview is on; its item hides the component's preview.
+    Click(pull, "Preview")
+    Assert.True(DirectCast(pull, IGH_PreviewObject).Hidden)
+    ' Bake writes the output point alone, not the input.
+    GrasshopperEditorMenuTests.WhenShown("Attributes", Sub(dlg) GrasshopperEditorMenuTests.ControlOf(Of System.Windows.Forms.Button)(dlg, Function(b) b.Name = "btnOK").PerformClick())
+    Click(pull, "Bake…")
+    Dim baked As Rhino.DocObjects.RhinoObject = host.Objects.Single()
+    Assert.Equal(New Point3d(2, 0, 0), DirectCast(baked.Geometry, Rhino.Geometry.Point).Location)
+  End Sub
+
+  Private Shared Sub Click(ByVal obj As IGH_DocumentObject, ByVal text As String)
     Using menu As New System.Windows.Forms.ContextMenuStrip()
-      param.AppendMenuItems(menu)
+      obj.AppendMenuItems(menu)
       Dim item = menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().SingleOrDefault(Function(i) i.Text = text)
       Assert.True(item IsNot Nothing, String.Join("|", menu.Items.OfType(Of System.Windows.Forms.ToolStripItem)().Select(Function(i) i.Text)))
       Assert.True(item.Enabled)

@@ -242,10 +242,8 @@ Namespace Grasshopper.Kernel
             ' The preview toggle is offered only to top-level objects that report preview
             ' capability. Objects that preview or bake through IGH_PreviewObject or
             ' IGH_BakeAwareObject answer there.
-            Dim preview As IGH_PreviewObject = TryCast(Me, IGH_PreviewObject)
-            Dim bake As IGH_BakeAwareObject = TryCast(Me, IGH_BakeAwareObject)
-            If If(preview Is Nothing, Me.IsPreviewCapable, preview.IsPreviewCapable) AndAlso Me.Attributes.IsTopLevel = True Then Me.Menu_AppendPreviewItem(iMenu)
-            If If(bake Is Nothing, Me.IsBakeCapable, bake.IsBakeCapable) Then Me.Menu_AppendBakeItem(iMenu)
+            If PreviewCapable(Me) AndAlso Me.Attributes.IsTopLevel = True Then Me.Menu_AppendPreviewItem(iMenu)
+            If BakeCapable(Me) Then Me.Menu_AppendBakeItem(iMenu)
 
             ' Separators divide the menu into name and actions, messages, derived items, and help.
             GH_DocumentObject.Menu_AppendSeparator(iMenu)
@@ -316,8 +314,7 @@ Namespace Grasshopper.Kernel
         ''' into the instance creation menu of this "active" object.</summary>
         ''' <param name="iMenu"></param>
         Protected Sub Menu_AppendPreviewItem(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
-            Dim preview As IGH_PreviewObject = TryCast(Me, IGH_PreviewObject)
-            GH_DocumentObject.Menu_AppendGenericMenuItem(iMenu, "Preview", AddressOf Menu_PreviewItemCheckChanged, Nothing, Nothing, True, If(preview Is Nothing, Me.PreviewGeometry, Not preview.Hidden))
+            GH_DocumentObject.Menu_AppendGenericMenuItem(iMenu, "Preview", AddressOf Menu_PreviewItemCheckChanged, Nothing, Nothing, True, PreviewShown(Me))
         End Sub
         Private Sub Menu_PreviewItemCheckChanged(ByVal sender As Object, ByVal e As EventArgs)
             ' Flips the stored flag (Hidden for preview objects); the menu item's checked state was
@@ -364,6 +361,21 @@ Namespace Grasshopper.Kernel
                 doc.Views.Redraw()
             End If
         End Sub
+        ''' <summary>Whether obj previews, answered through IGH_PreviewObject where obj previews there.</summary>
+        Friend Shared Function PreviewCapable(ByVal obj As IGH_ActiveObject) As Boolean
+            Dim preview As IGH_PreviewObject = TryCast(obj, IGH_PreviewObject)
+            Return If(preview Is Nothing, obj.IsPreviewCapable, preview.IsPreviewCapable)
+        End Function
+        ''' <summary>Whether obj's preview is on: not Hidden where obj previews through IGH_PreviewObject.</summary>
+        Friend Shared Function PreviewShown(ByVal obj As IGH_ActiveObject) As Boolean
+            Dim preview As IGH_PreviewObject = TryCast(obj, IGH_PreviewObject)
+            Return If(preview Is Nothing, obj.PreviewGeometry, Not preview.Hidden)
+        End Function
+        ''' <summary>Whether obj bakes, answered through IGH_BakeAwareObject where obj bakes there.</summary>
+        Friend Shared Function BakeCapable(ByVal obj As GH_ActiveObject) As Boolean
+            Dim bake As IGH_BakeAwareObject = TryCast(obj, IGH_BakeAwareObject)
+            Return If(bake Is Nothing, obj.IsBakeCapable, bake.IsBakeCapable)
+        End Function
 #End Region 'Instance menu creation
 #Region "Preview Item Implementation"
         ''' <summary>Returns true if this object is capable of generating geometry 

@@ -135,10 +135,10 @@ Namespace Grasshopper.Kernel
             Get
                 ' Any input or output able to preview makes the component preview-capable.
                 For Each iParam As IGH_Param In Params.Input
-                    If iParam.IsPreviewCapable Then Return True
+                    If PreviewCapable(iParam) Then Return True
                 Next
                 For Each iParam As IGH_Param In Params.Output
-                    If iParam.IsPreviewCapable Then Return True
+                    If PreviewCapable(iParam) Then Return True
                 Next
                 Return False
             End Get
@@ -223,11 +223,11 @@ Namespace Grasshopper.Kernel
 
 #Region "Geometry Baking"
         Public Overrides Sub BakeGeometry(ByVal iDoc As Rhino.RhinoDoc, ByVal obj_att As Rhino.DocObjects.ObjectAttributes, ByVal obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
-            ' Only output params are baked; inputs are never written to the document. A missing
-            ' attribute set falls back to the default bake attributes.
+            ' Only output params with their preview shown are baked; inputs are never written to the
+            ' document. A missing attribute set falls back to the default bake attributes.
             If obj_att Is Nothing Then obj_att = GH_ActiveObject.BakeGeometryDefaultAttributes()
             For Each iParam As IGH_Param In Params.Output
-                If iParam.PreviewGeometry AndAlso TypeOf iParam Is IGH_BakeAwareObject Then CType(iParam, IGH_BakeAwareObject).BakeGeometry(iDoc, obj_att, obj_ids)
+                If PreviewShown(iParam) AndAlso TypeOf iParam Is IGH_BakeAwareObject Then CType(iParam, IGH_BakeAwareObject).BakeGeometry(iDoc, obj_att, obj_ids)
             Next
         End Sub
 #End Region
@@ -433,7 +433,7 @@ Namespace Grasshopper.Kernel
                 For Each iParam As IGH_Param In Params.Output
                     If TypeOf iParam Is GH_ActiveObject Then
                         Dim iBobj As GH_ActiveObject : iBobj = CType(iParam, GH_ActiveObject)
-                        If iBobj.IsBakeCapable Then Return True
+                        If BakeCapable(iBobj) Then Return True
                     End If
                 Next
                 Return False
