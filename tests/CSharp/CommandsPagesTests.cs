@@ -141,7 +141,7 @@ namespace Tests
         Assert.Contains("Alerter", titles);
         Assert.Contains("There are no licenses to display", licenses);
 
-        // The page alone, by its English name: OK applies what was set on it.
+        // Alerter opens its page alone, by the page's English name: OK applies what was set on it.
         var alerter = Commands.Commands.Alerter.AlerterCommand.Instance;
         Assert.False(alerter.Enabled);
         EventHandler<Eto.Headless.ShowingEventArgs> enable = (sender, e) =>
@@ -153,15 +153,15 @@ namespace Tests
         Eto.Headless.HeadlessPlatform.Showing += enable;
         try
         {
-          s.Run("OptionsPage Alerter");
+          s.Run("Alerter");
           Assert.Contains("Command OptionsPage: Success", s.Text);
           Assert.True(alerter.Enabled);
         }
         finally { Eto.Headless.HeadlessPlatform.Showing -= enable; alerter.Enabled = false; }
 
         // The scripted form runs the page's script; an unknown name fails.
-        s.Run("-OptionsPage _Alerter");
-        Assert.EndsWith("Command OptionsPage: Success", s.Text.TrimEnd());
+        s.Run("-Alerter");
+        Assert.EndsWith("Command OptionsPage: Success\nCommand Alerter: Success", s.Text.TrimEnd().Replace("\r", ""));
         s.Run("-OptionsPage Nowhere");
         Assert.Contains("Unknown options page: Nowhere", s.Text);
         Assert.EndsWith("Command OptionsPage: Failure", s.Text.TrimEnd());
