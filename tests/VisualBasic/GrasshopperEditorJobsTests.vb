@@ -27,6 +27,30 @@ Public Class GrasshopperEditorJobsTests
   End Function
 
   <Fact>
+  Public Sub AnOpenedDocumentComputesAndANewOneTakesItsPlace()
+    Dim ed As GH_DocumentEditor = M.Editor()
+    Dim doc As New GH_Document()
+    Dim a As New Param_Number()
+    a.PersistentData.Append(New Grasshopper.Kernel.Types.GH_Number(0.25))
+    Dim b As New Param_Number()
+    b.AddSource(a)
+    doc.AddObject(a, False)
+    doc.AddObject(b, False)
+    Dim file As String = Path.Combine(Path.GetTempPath(), "computes_" & Guid.NewGuid().ToString("N") & ".gh")
+    Assert.True(New GH_DocumentIO(doc).Save(file))
+    Try
+      Assert.True(GrasshopperPluginTests.Registry.RunLine("-Grasshopper Document Open " & file))
+      Dim opened As GH_Document = M.Canvas.Document
+      Assert.Equal(0.25, CDbl(DirectCast(opened.FindObject(b.InstanceGuid, True), IGH_Param).VolatileData.AllData(True).Single().ScriptVariable()))
+      M.Click(ed, "mnuNewDocument")
+      Assert.False(opened.Enabled)
+      Assert.True(M.Canvas.Document.Enabled)
+    Finally
+      System.IO.File.Delete(file)
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub SaveWritesTheDocumentToItsPath()
     Dim ed As GH_DocumentEditor = M.Editor()
     M.NewChain(ed)

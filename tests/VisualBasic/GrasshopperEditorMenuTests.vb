@@ -80,7 +80,6 @@ Public Class GrasshopperEditorMenuTests
       doc.AddObject(p, False)
       params.Add(p)
     Next
-    doc.Enabled = True
     doc.NewSolution(True)
     Return params.ToArray()
   End Function

@@ -527,15 +527,20 @@ Namespace Grasshopper.GUI
 
     ''' <summary>
     ''' A document switch refreshes zoom, menu, title and toolbar, then redraws previews for the new
-    ''' document.
+    ''' document. The document shown is enabled and solved; the one it leaves is disabled.
     ''' </summary>
-    Private Sub CanvasDocumentChanged(ByVal sender As GH_Canvas, ByVal e As GH_CanvasDocumentChangedEventArgs)
+    Private Sub CanvasDocumentChanged(ByVal sender As GH_Canvas, ByVal e As GH_CanvasDocumentChangedEventArgs) Handles Canvas.DocumentChanged
       SetZoomGUI_From_Canvas()
       UpdateMDI_Menu()
       UpdateTitleText()
       FixCanvasToolbarState()
       Canvas.Invalidate()
-      If Canvas.Document IsNot Nothing Then Canvas.Document.RedrawPreviews(False)
+      If e.OldDocument IsNot Nothing Then e.OldDocument.Enabled = False
+      If Canvas.Document IsNot Nothing Then
+        Canvas.Document.Enabled = True
+        Canvas.Document.NewSolution(False)
+        Canvas.Document.RedrawPreviews(False)
+      End If
     End Sub
 
     Private Sub Canvas_DocumentModifiedChanged(ByVal sender As GH_Document, ByVal e As GH_DocModifiedEventArgs)
