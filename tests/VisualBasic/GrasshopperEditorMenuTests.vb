@@ -376,6 +376,11 @@ Public Class GrasshopperEditorMenuTests
       item.PerformClick()
       Assert.Equal(file, Canvas.Document.FilePath)
       Assert.Equal("saved", Canvas.Document.Objects.Single().NickName)
+      ' The title follows the document and its modified state.
+      Dim name As String = "Grasshopper - " & Path.GetFileNameWithoutExtension(file)
+      Assert.Equal(name, ed.Text)
+      Canvas.Document.Modified()
+      Assert.Equal(name & "*", ed.Text)
     Finally
       If System.IO.File.Exists(file) Then System.IO.File.Delete(file)
     End Try

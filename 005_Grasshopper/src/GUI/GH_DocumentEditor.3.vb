@@ -268,7 +268,7 @@ Namespace Grasshopper.GUI
       End If
     End Sub
 
-    Private Sub MnuComponentReferenceClick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub MnuComponentReferenceClick(ByVal sender As Object, ByVal e As EventArgs) Handles mnuComponentReference.Click
 
       Try
         Dim url As String = "https://www.modeler.example/docs/grasshopper/"
@@ -543,7 +543,7 @@ Namespace Grasshopper.GUI
       End If
     End Sub
 
-    Private Sub Canvas_DocumentModifiedChanged(ByVal sender As GH_Document, ByVal e As GH_DocModifiedEventArgs)
+    Private Sub Canvas_DocumentModifiedChanged(ByVal sender As GH_Document, ByVal e As GH_DocModifiedEventArgs) Handles Canvas.Document_ModifiedChanged
       UpdateTitleText()
     End Sub
 

@@ -17,6 +17,7 @@ Namespace Grasshopper.GUI.Canvas
     Public Event Document_ObjectsAdded(ByVal sender As GH_Document, ByVal e As GH_DocObjectEventArgs)
     Public Event Document_ObjectsDeleted(ByVal sender As GH_Document, ByVal e As GH_DocObjectEventArgs)
     Public Event Document_SettingsChanged(ByVal sender As GH_Document, ByVal e As GH_DocSettingsEventArgs)
+    Public Event Document_ModifiedChanged(ByVal sender As GH_Document, ByVal e As GH_DocModifiedEventArgs)
     ''' <summary>Raised when a mouse button goes down over an object of the document.</summary>
     Public Event DocumentObjectMouseDown(ByVal sender As Object, ByVal e As GH_CanvasObjectMouseDownEventArgs)
 
@@ -34,12 +35,14 @@ Namespace Grasshopper.GUI.Canvas
           RemoveHandler old.ObjectsAdded, AddressOf RelayObjectsAdded
           RemoveHandler old.ObjectsDeleted, AddressOf RelayObjectsDeleted
           RemoveHandler old.SettingsChanged, AddressOf RelaySettingsChanged
+          RemoveHandler old.ModifiedChanged, AddressOf RelayModifiedChanged
         End If
         m_document = value
         If value IsNot Nothing Then
           AddHandler value.ObjectsAdded, AddressOf RelayObjectsAdded
           AddHandler value.ObjectsDeleted, AddressOf RelayObjectsDeleted
           AddHandler value.SettingsChanged, AddressOf RelaySettingsChanged
+          AddHandler value.ModifiedChanged, AddressOf RelayModifiedChanged
         End If
         RaiseEvent DocumentChanged(Me, New GH_CanvasDocumentChangedEventArgs(old, value))
         Regen()
@@ -54,6 +57,9 @@ Namespace Grasshopper.GUI.Canvas
     End Sub
     Private Sub RelaySettingsChanged(ByVal sender As Object, ByVal e As GH_DocSettingsEventArgs)
       RaiseEvent Document_SettingsChanged(TryCast(sender, GH_Document), e)
+    End Sub
+    Private Sub RelayModifiedChanged(ByVal sender As Object, ByVal e As GH_DocModifiedEventArgs)
+      RaiseEvent Document_ModifiedChanged(TryCast(sender, GH_Document), e)
     End Sub
     ''' <summary>Raises DocumentObjectMouseDown when an object of the document is under the mouse.</summary>
     Private Sub RaiseDocumentObjectMouseDown(ByVal e As GH_CanvasMouseEvent)
