@@ -10,8 +10,8 @@ Imports Rhino.Geometry
 
 ''' <summary>
 ''' Canvas interactions of the editor (part 005) that go on over several mouse events: the sketch
-''' the canvas toolbar's sketch button starts, and the split that drags the objects on one side of
-''' the mouse-down point.
+''' the canvas toolbar's sketch button starts, the split that drags the objects on one side of
+''' the mouse-down point, and a wire dragged from a grip.
 ''' </summary>
 Public Class GrasshopperCanvasInteractionTests
 
@@ -81,6 +81,21 @@ Public Class GrasshopperCanvasInteractionTests
 
     GrasshopperEditorMenuTests.Click(ed, "mnuUndo")
     Assert.Equal(before, p.Select(Function(o) o.Attributes.Pivot).ToArray())
+  End Sub
+
+  <Fact>
+  Public Sub AWireDraggedFromAComponentOutputGripConnectsToAnInput()
+    Dim ed As GH_DocumentEditor = GrasshopperEditorMenuTests.Editor()
+    Dim p As IGH_Param() = GrasshopperEditorMenuTests.NewChain(ed)
+    Dim canvas As GH_Canvas = GrasshopperEditorMenuTests.Canvas
+    ' Addition, of the math components.
+    Dim add As IGH_Component = DirectCast(Grasshopper.Instances.ComponentServer.EmitObject(New Guid("D18DB32B-7099-4eea-85C4-8BA675EE8EC3")), IGH_Component)
+    Assert.True(canvas.InstantiateNewObject(add, New PointF(160, 300), True))
+    add.Attributes.PerformLayout()
+    Mouse(canvas, "OnMouseDown", add.Params.Output(0).Attributes.OutputGrip)
+    Mouse(canvas, "OnMouseMove", p(2).Attributes.InputGrip)
+    Mouse(canvas, "OnMouseUp", p(2).Attributes.InputGrip)
+    Assert.Same(add.Params.Output(0), p(2).Sources.Single())
   End Sub
 
 End Class

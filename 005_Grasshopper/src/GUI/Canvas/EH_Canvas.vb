@@ -1218,13 +1218,13 @@ check_mesh_data:
 
 drag_behaviour:
                         Dim attr_body As IGH_Attributes = Document.FindAttribute(e.CanvasLocation, False)
-                        Dim attr_grip As IGH_Attributes = Document.FindAttributeByGrip(e.CanvasLocation, False, True, False)
+                        Dim attr_grip As IGH_Attributes = Document.FindAttributeByGrip(e.CanvasLocation, False, True, True)
 
                         If (attr_body IsNot Nothing) Then
-                            ' A click that hits both the body and an input grip of the same
-                            ' attributes starts a wire rather than a drag.
-                            If (attr_grip Is attr_body) Then
-                                ActiveInteraction = New GH_WireInteraction(Me, e, attr_body.DocObject)
+                            ' A click that hits both the body and a grip of the same object
+                            ' starts a wire rather than a drag.
+                            If (attr_grip IsNot Nothing AndAlso attr_grip.GetTopLevel Is attr_body.GetTopLevel) Then
+                                ActiveInteraction = New GH_WireInteraction(Me, e, attr_grip.DocObject)
                             Else
                                 'Only allow object dragging if we have objects that can actually be dragged
                                 Dim drag_int As New GH_DragInteraction(Me, e)
@@ -1234,7 +1234,7 @@ drag_behaviour:
                                 ActiveInteraction = drag_int
                             End If
                         ElseIf (attr_grip IsNot Nothing) Then
-                            'If we clicked on an input param, then clicking and dragging out a wire
+                            'If we clicked on a param grip, then clicking and dragging out a wire
                             ActiveInteraction = New GH_WireInteraction(Me, e, attr_grip.DocObject)
                         Else
                             ActiveInteraction = New GH_WindowSelectInteraction(Me, e)
