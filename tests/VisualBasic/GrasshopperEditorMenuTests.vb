@@ -165,6 +165,22 @@ Public Class GrasshopperEditorMenuTests
   End Sub
 
   <Fact>
+  Public Sub UndoRemovesWhatPasteAndGroupAdded()
+    Dim ed As GH_DocumentEditor = Editor()
+    Dim p As IGH_Param() = NewChain(ed)
+    Dim doc As GH_Document = Canvas.Document
+    SelectOnly(doc, p(0))
+    Click(ed, "mnuCopy")
+    Click(ed, "mnuPaste")
+    Click(ed, "mnuGroupSelection")
+    Assert.Equal(5, doc.ObjectCount)
+    Click(ed, "mnuUndo")
+    Assert.Empty(doc.Objects.OfType(Of GH_Group)())
+    Click(ed, "mnuUndo")
+    Assert.Equal(p, doc.Objects.Cast(Of IGH_Param)())
+  End Sub
+
+  <Fact>
   Public Sub GroupClusterAndArrangeTheSelection()
     Dim ed As GH_DocumentEditor = Editor()
     Dim p As IGH_Param() = NewChain(ed)

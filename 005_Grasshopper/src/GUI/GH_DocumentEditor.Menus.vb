@@ -310,6 +310,7 @@ Namespace Grasshopper.GUI
       SelectAll(Canvas.Document, False)
       SelectAll(pasted, True)
       Canvas.Document.MergeDocument(pasted)
+      Canvas.Document.UndoUtil.RecordAddObjectEvent("Paste", objects)
       Canvas.Document.NewSolution(False)
       Canvas.Refresh()
       Return objects
@@ -425,6 +426,7 @@ Namespace Grasshopper.GUI
         group.AddObject(obj.InstanceGuid)
       Next
       Canvas.Document.AddObject(group, False, 0)
+      Canvas.Document.UndoUtil.RecordAddObjectEvent("Group", group)
       Canvas.Refresh()
     End Sub
     ''' <summary>
