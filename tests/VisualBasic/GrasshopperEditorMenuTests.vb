@@ -263,12 +263,15 @@ Public Class GrasshopperEditorMenuTests
   <Fact>
   Public Sub ViewAndDisplayItemsSwitchTheirSettings()
     Dim ed As GH_DocumentEditor = Editor()
-    NewChain(ed)
+    Dim p As IGH_Param() = NewChain(ed)
+    Dim box As RectangleF = p(0).Attributes.Bounds
     Dim before As Boolean() = {Grasshopper.CentralSettings.CanvasFullNames, Grasshopper.CentralSettings.CanvasObjectIcons, Grasshopper.CentralSettings.CanvasFancyWires, Grasshopper.CentralSettings.PreviewMeshEdges, Grasshopper.CentralSettings.CanvasToolbar}
     For Each name As String In {"mnuFullNames", "mnuDrawIcons", "mnuDrawFancyWires", "mnuDrawMeshEdges", "mnuShowCanvasToolbar"}
       Click(ed, name)
     Next
     Assert.Equal(before.Select(Function(b) Not b).ToArray(), {Grasshopper.CentralSettings.CanvasFullNames, Grasshopper.CentralSettings.CanvasObjectIcons, Grasshopper.CentralSettings.CanvasFancyWires, Grasshopper.CentralSettings.PreviewMeshEdges, Grasshopper.CentralSettings.CanvasToolbar})
+    ' An object drawn as an icon has the icon's height, one drawn by name the name's.
+    Assert.NotEqual(box.Height, p(0).Attributes.Bounds.Height)
     For Each name As String In {"mnuFullNames", "mnuDrawIcons", "mnuDrawFancyWires", "mnuDrawMeshEdges", "mnuShowCanvasToolbar"}
       Click(ed, name)
     Next

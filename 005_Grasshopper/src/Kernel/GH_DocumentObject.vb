@@ -177,12 +177,6 @@ Namespace Grasshopper.Kernel
         End Property
 
 #Region "GH_DesignObject Menu Interface"
-        ''' <summary>
-        ''' This is read from the settings once for the whole type, and all instances share it. The
-        ''' DrawObjectIcons setter updates both the field and the stored setting.
-        ''' </summary>
-        Private Shared m_DrawObjectIcons As Boolean = Instances.SettingsServer.GetValue("DrawIcons", False)
-
         Protected Sub New(ByVal Tag As IGH_InstanceDescription)
             MyBase.New(Tag)
         End Sub
@@ -601,7 +595,7 @@ Namespace Grasshopper.Kernel
                 ' DrawObjectIcons switches every object still on default, while the stored field
                 ' stays default.
                 If m_IconDisplayMode = GH_IconDisplayMode.application Then
-                    If m_DrawObjectIcons Then
+                    If DrawObjectIcons Then
                         Return GH_IconDisplayMode.icon
                     Else
                         Return GH_IconDisplayMode.name
@@ -615,13 +609,15 @@ Namespace Grasshopper.Kernel
             End Set
         End Property
 
+        ''' <summary>
+        ''' The editor's Display > Draw Icons setting, shared by all objects.
+        ''' </summary>
         Public Shared Property DrawObjectIcons() As Boolean
             Get
-                Return m_DrawObjectIcons
+                Return CentralSettings.CanvasObjectIcons
             End Get
             Set(ByVal value As Boolean)
-                m_DrawObjectIcons = value
-                Instances.SettingsServer.SetValue("DrawIcons", value)
+                CentralSettings.CanvasObjectIcons = value
             End Set
         End Property
 #End Region
