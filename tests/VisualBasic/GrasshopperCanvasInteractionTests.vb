@@ -11,7 +11,7 @@ Imports Rhino.Geometry
 ''' <summary>
 ''' Canvas interactions of the editor (part 005) that go on over several mouse events: the sketch
 ''' the canvas toolbar's sketch button starts, the split that drags the objects on one side of
-''' the mouse-down point, and a wire dragged from a grip.
+''' the mouse-down point, a wire dragged from a grip, and the search box a double click opens.
 ''' </summary>
 Public Class GrasshopperCanvasInteractionTests
 
@@ -96,6 +96,35 @@ Public Class GrasshopperCanvasInteractionTests
     Mouse(canvas, "OnMouseMove", p(2).Attributes.InputGrip)
     Mouse(canvas, "OnMouseUp", p(2).Attributes.InputGrip)
     Assert.Same(add.Params.Output(0), p(2).Sources.Single())
+  End Sub
+
+  <Fact>
+  Public Sub DoubleClickOnEmptyCanvasOpensTheSearchBoxWhoseEnterPlacesTheChosenComponentThere()
+    Dim ed As GH_DocumentEditor = GrasshopperEditorMenuTests.Editor()
+    GrasshopperEditorMenuTests.NewChain(ed)
+    Dim canvas As GH_Canvas = GrasshopperEditorMenuTests.Canvas
+    Dim at As New PointF(300, 250)
+    Dim box As Func(Of GH_PopupSearchDialog) =
+      Function()
+        Cursor.Position = canvas.PointToScreen(Drawing.Point.Round(canvas.Viewport.ProjectPoint(at)))
+        Mouse(canvas, "OnMouseDoubleClick", at)
+        Return Application.OpenForms.OfType(Of GH_PopupSearchDialog)().Single()
+      End Function
+    Dim key As Action(Of TextBox, Keys) = Sub(t, k) GetType(Control).GetMethod("OnKeyDown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(t, {New KeyEventArgs(k)})
+
+    ' Escape closes the box; Enter places the first listed component at the double-click point.
+    Dim search As GH_PopupSearchDialog = box()
+    key(GrasshopperEditorMenuTests.ControlOf(Of TextBox)(search, Function(t) True), Keys.Escape)
+    Assert.True(search.IsDisposed)
+    search = box()
+    Dim query As TextBox = GrasshopperEditorMenuTests.ControlOf(Of TextBox)(search, Function(t) True)
+    query.Text = "Addition"
+    Assert.Equal("Addition", GrasshopperEditorMenuTests.ControlOf(Of ListBox)(search, Function(l) True).SelectedItem)
+    key(query, Keys.Enter)
+    Assert.True(search.IsDisposed)
+    Dim added As RectangleF = canvas.Document.Objects.Single(Function(o) o.Name = "Addition").Attributes.Bounds
+    Assert.InRange(added.X + 0.5F * added.Width - at.X, -1.5F, 1.5F)
+    Assert.InRange(added.Y + 0.5F * added.Height - at.Y, -1.5F, 1.5F)
   End Sub
 
 End Class

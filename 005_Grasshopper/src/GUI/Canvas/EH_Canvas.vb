@@ -1503,6 +1503,7 @@ drag_behaviour:
                 If (DoubleClick_InactiveWidget(evT)) Then Return
                 If (DoubleClick_InactiveObject(evT)) Then Return
 
+                If (Not attr_handled) Then ShowComponentSearchBox()
             Catch ex As Exception
                 ASSERT(New Guid("{6460CCC4-EF70-4d24-B969-57E6714B6C1C}"), "An error occured during GH_Canvas::MouseDoubleClick()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
             End Try
@@ -1592,7 +1593,31 @@ drag_behaviour:
 
 #Region "Component search"
 
+        ''' <summary>
+        ''' Shows the search box for a component instance at the current cursor location.
+        ''' </summary>
+        ''' <returns>True of the query box was created, false otherwise.</returns>
+        Public Function ShowComponentSearchBox() As Boolean
+            Return ShowComponentSearchBox(Cursor.Position)
+        End Function
 
+        Public Function ShowComponentSearchBox(ByVal at As Point) As Boolean
+            If (IsDocument) Then
+                Dim At_cl As Point = PointToClient(at)
+                Dim At_cv As PointF = Viewport.UnprojectPoint(At_cl)
+                ' Refuses to open when an object is found within 10 of the point; without a
+                ' document it always opens.
+                Dim AtObj As IGH_DocumentObject = Document.FindObject(At_cv, 10)
+                If (AtObj IsNot Nothing) Then Return False
+            End If
+
+            Dim sdlg As New GH_PopupSearchDialog()
+            ' at is in screen coordinates. The dialog is modeless and owned by the parent form.
+            sdlg.BasePoint = at
+            sdlg.Show(FindForm())
+
+            Return True
+        End Function
 
 #End Region
 
