@@ -319,6 +319,20 @@ Public Class KernelJobsTests
   End Sub
 
   <Fact>
+  Public Sub AnnotationParamMenusOfferNoCollectionManager()
+    Dim document As New GH_Document()
+    Dim params As IGH_Param() = {Place(Of Param_TextDot)(document), Place(Of Param_TextEntity)(document), Place(Of Param_OrdinateDimension)(document), Place(Of Param_RadialDimension)(document)}
+    For Each param As IGH_Param In params
+      Using menu As New System.Windows.Forms.ContextMenuStrip()
+        param.AppendMenuItems(menu)
+        Dim texts As String() = menu.Items.Cast(Of System.Windows.Forms.ToolStripItem)().Select(Function(i) i.Text).ToArray()
+        Assert.Contains("Extract parameter", texts)
+        Assert.DoesNotContain(texts, Function(t) t.StartsWith("Manage"))
+      End Using
+    Next
+  End Sub
+
+  <Fact>
   Public Sub SpecialObjectsGiveTheirValues()
     Dim document As New GH_Document() With {.Enabled = True}
     Dim slider As GH_NumberSlider = Place(Of GH_NumberSlider)(document)
@@ -422,6 +436,23 @@ Public Class KernelJobsTests
       Dim openedTimer As GH_Timer = DirectCast(find(timer), GH_Timer)
       Assert.Equal(250, openedTimer.Interval)
       Assert.Same(find(slider), openedTimer.Target(0))
+    Finally
+      If IO.File.Exists(file) Then IO.File.Delete(file)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub DomainsTypedIntoParamsAreSavedAndLoadedBack()
+    Dim document As New GH_Document()
+    Dim domain As Param_Interval = Place(Of Param_Interval)(document)
+    domain.PersistentData.Append(New GH_Interval(New Interval(2.5, -4)))
+    Dim file As String = Path.Combine(Path.GetTempPath(), "kernel_" & Guid.NewGuid().ToString("N") & ".ghx")
+    Try
+      Assert.True(New GH_DocumentIO(document).Save(file))
+      Dim reader As New GH_DocumentIO()
+      Assert.True(reader.Open(file))
+      Dim opened As Param_Interval = DirectCast(reader.Document.FindObject(domain.InstanceGuid, True), Param_Interval)
+      Assert.Equal(New Interval(2.5, -4), opened.PersistentData.FirstItem(False).Value)
     Finally
       If IO.File.Exists(file) Then IO.File.Delete(file)
     End Try
@@ -783,9 +814,60 @@ Public Class KernelJobsHostTests
     Assert.Equal(0, geometry.PersistentData.DataCount)
   End Sub
 
-  Private Shared Sub Click(ByVal param As IGH_Param, ByVal text As String)
+  <Fact>
+  Public Sub ParamMenuPreviewsAndBakesItsPointsIntoTheHostDocument()
+    Dim host As New Rhino.RhinoDoc()
+    Rhino.RhinoDoc.ActiveDoc = host
+    Dim lineId As Guid = host.Objects.AddLine(New Line(0, 0, 0, 6, 0, 0))
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim points As Param_Point = DirectCast(s_server.EmitObject(New Param_Point().ComponentGuid), Param_Point)
+    points.PersistentData.Append(New GH_Point(New Point3d(4, 5, 6)))
+    document.AddObject(points, False)
+    document.NewSolution(False)
+
+    ' Preview is on; its item hides the param's preview.
+    Click(points, "Preview")
+    Assert.True(points.Hidden)
+    ' Bake asks the attributes of the new objects first.
+    GrasshopperEditorMenuTests.WhenShown("Attributes", Sub(dlg) GrasshopperEditorMenuTests.ControlOf(Of System.Windows.Forms.Button)(dlg, Function(b) b.Name = "btnOK").PerformClick())
+    Click(points, "Bake…")
+    Dim file As String = Path.Combine(Path.GetTempPath(), "bake-" & Guid.NewGuid().ToString("N") & ".3dm")
+    Try
+      Assert.True(GrasshopperPluginTests.Registry.RunLine("Export " & file))
+      Dim model As Rhino.FileIO.File3dm = Rhino.FileIO.File3dm.Read(file)
+      Assert.Equal(2, model.Objects.Count)
+      Assert.Contains(model.Objects, Function(o) o.Id = lineId)
+      Assert.Contains(model.Objects, Function(o) TypeOf o.Geometry Is Rhino.Geometry.Point AndAlso DirectCast(o.Geometry, Rhino.Geometry.Point).Location = New Point3d(4, 5, 6))
+    Finally
+      System.IO.File.Delete(file)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub ComponentMenuPreviewsAndBakesItsOutputPointsIntoTheHostDocument()
+    Dim host As New Rhino.RhinoDoc()
+    Rhino.RhinoDoc.ActiveDoc = host
+    Dim document As New GH_Document() With {.Enabled = True}
+    ' Pull Point: (2,1,0) pulled onto the x axis gives (2,0,0).
+    Dim pull As IGH_Component = DirectCast(s_server.EmitObject(New Guid("{902289DA-28DC-454B-98D4-B8F8AA234516}")), IGH_Component)
+    document.AddObject(pull, False)
+    DirectCast(pull.Params.Input(0), Param_Point).PersistentData.Append(New GH_Point(New Point3d(2, 1, 0)))
+    DirectCast(pull.Params.Input(1), Param_Geometry).PersistentData.Append(New GH_Curve(New LineCurve(New Point3d(0, 0, 0), New Point3d(10, 0, 0))))
+    document.NewSolution(False)
+
+    ' Preview is on; its item hides the component's preview.
+    Click(pull, "Preview")
+    Assert.True(DirectCast(pull, IGH_PreviewObject).Hidden)
+    ' Bake writes the output point alone, not the input.
+    GrasshopperEditorMenuTests.WhenShown("Attributes", Sub(dlg) GrasshopperEditorMenuTests.ControlOf(Of System.Windows.Forms.Button)(dlg, Function(b) b.Name = "btnOK").PerformClick())
+    Click(pull, "Bake…")
+    Dim baked As Rhino.DocObjects.RhinoObject = host.Objects.Single()
+    Assert.Equal(New Point3d(2, 0, 0), DirectCast(baked.Geometry, Rhino.Geometry.Point).Location)
+  End Sub
+
+  Private Shared Sub Click(ByVal obj As IGH_DocumentObject, ByVal text As String)
     Using menu As New System.Windows.Forms.ContextMenuStrip()
-      param.AppendMenuItems(menu)
+      obj.AppendMenuItems(menu)
       Dim item = menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().SingleOrDefault(Function(i) i.Text = text)
       Assert.True(item IsNot Nothing, String.Join("|", menu.Items.OfType(Of System.Windows.Forms.ToolStripItem)().Select(Function(i) i.Text)))
       Assert.True(item.Enabled)

@@ -220,7 +220,7 @@ Namespace Grasshopper.Kernel
 
         Public Overridable ReadOnly Property IsBakeCapable() As Boolean
             Get
-                ' False by default, so the Bake item appears only for overrides that return True.
+                ' False by default; the menu asks objects that bake through IGH_BakeAwareObject there.
                 Return False
             End Get
         End Property
@@ -240,9 +240,10 @@ Namespace Grasshopper.Kernel
             End If
 
             ' The preview toggle is offered only to top-level objects that report preview
-            ' capability.
-            If Me.IsPreviewCapable AndAlso Me.Attributes.IsTopLevel = True Then Me.Menu_AppendPreviewItem(iMenu)
-            If Me.IsBakeCapable = True Then Me.Menu_AppendBakeItem(iMenu)
+            ' capability. Objects that preview or bake through IGH_PreviewObject or
+            ' IGH_BakeAwareObject answer there.
+            If PreviewCapable(Me) AndAlso Me.Attributes.IsTopLevel = True Then Me.Menu_AppendPreviewItem(iMenu)
+            If BakeCapable(Me) Then Me.Menu_AppendBakeItem(iMenu)
 
             ' Separators divide the menu into name and actions, messages, derived items, and help.
             GH_DocumentObject.Menu_AppendSeparator(iMenu)
@@ -313,12 +314,17 @@ Namespace Grasshopper.Kernel
         ''' into the instance creation menu of this "active" object.</summary>
         ''' <param name="iMenu"></param>
         Protected Sub Menu_AppendPreviewItem(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
-            GH_DocumentObject.Menu_AppendGenericMenuItem(iMenu, "Preview", AddressOf Menu_PreviewItemCheckChanged, Nothing, Nothing, True, Me.PreviewGeometry)
+            GH_DocumentObject.Menu_AppendGenericMenuItem(iMenu, "Preview", AddressOf Menu_PreviewItemCheckChanged, Nothing, Nothing, True, PreviewShown(Me))
         End Sub
         Private Sub Menu_PreviewItemCheckChanged(ByVal sender As Object, ByVal e As EventArgs)
-            ' Flips the stored flag; the menu item's checked state was taken from PreviewGeometry
-            ' when the menu was built.
-            Me.PreviewGeometry = (Not Me.PreviewGeometry)
+            ' Flips the stored flag (Hidden for preview objects); the menu item's checked state was
+            ' taken from it when the menu was built.
+            Dim preview As IGH_PreviewObject = TryCast(Me, IGH_PreviewObject)
+            If preview Is Nothing Then
+                Me.PreviewGeometry = (Not Me.PreviewGeometry)
+            Else
+                preview.Hidden = Not preview.Hidden
+            End If
             ' Only the preview is expired (False), so toggling preview does not request a
             ' recompute.
             Me.ExpirePreview(False)
@@ -345,19 +351,39 @@ Namespace Grasshopper.Kernel
             If (rc = System.Windows.Forms.DialogResult.OK) Then
                 ' The target is whichever document is active when the dialog closes.
                 Dim doc As Rhino.RhinoDoc = Rhino.RhinoDoc.ActiveDoc
-                Me.BakeGeometry(doc, attribEditor.GetAttributes, New List(Of Guid))
+                Dim bake As IGH_BakeAwareObject = TryCast(Me, IGH_BakeAwareObject)
+                If bake Is Nothing Then
+                    Me.BakeGeometry(doc, attribEditor.GetAttributes, New List(Of Guid))
+                Else
+                    bake.BakeGeometry(doc, attribEditor.GetAttributes, New List(Of Guid))
+                End If
                 ' Regenerates the document so the baked objects appear.
                 doc.Views.Redraw()
             End If
         End Sub
+        ''' <summary>Whether obj previews, answered through IGH_PreviewObject where obj previews there.</summary>
+        Friend Shared Function PreviewCapable(ByVal obj As IGH_ActiveObject) As Boolean
+            Dim preview As IGH_PreviewObject = TryCast(obj, IGH_PreviewObject)
+            Return If(preview Is Nothing, obj.IsPreviewCapable, preview.IsPreviewCapable)
+        End Function
+        ''' <summary>Whether obj's preview is on: not Hidden where obj previews through IGH_PreviewObject.</summary>
+        Friend Shared Function PreviewShown(ByVal obj As IGH_ActiveObject) As Boolean
+            Dim preview As IGH_PreviewObject = TryCast(obj, IGH_PreviewObject)
+            Return If(preview Is Nothing, obj.PreviewGeometry, Not preview.Hidden)
+        End Function
+        ''' <summary>Whether obj bakes, answered through IGH_BakeAwareObject where obj bakes there.</summary>
+        Friend Shared Function BakeCapable(ByVal obj As GH_ActiveObject) As Boolean
+            Dim bake As IGH_BakeAwareObject = TryCast(obj, IGH_BakeAwareObject)
+            Return If(bake Is Nothing, obj.IsBakeCapable, bake.IsBakeCapable)
+        End Function
 #End Region 'Instance menu creation
 #Region "Preview Item Implementation"
         ''' <summary>Returns true if this object is capable of generating geometry 
         ''' for preview inside the viewport</summary>
         Public Overridable ReadOnly Property IsPreviewCapable() As Boolean Implements IGH_ActiveObject.IsPreviewCapable
             Get
-                ' False by default, so the Preview item appears only for overrides that return
-                ' True.
+                ' False by default; the menu asks objects that preview through IGH_PreviewObject
+                ' there.
                 Return False
             End Get
         End Property
