@@ -106,7 +106,6 @@ Public Class GrasshopperCanvasInteractionTests
     Dim at As New PointF(300, 250)
     Dim box As Func(Of GH_PopupSearchDialog) =
       Function()
-        Cursor.Position = canvas.PointToScreen(Drawing.Point.Round(canvas.Viewport.ProjectPoint(at)))
         Mouse(canvas, "OnMouseDoubleClick", at)
         Return Application.OpenForms.OfType(Of GH_PopupSearchDialog)().Single()
       End Function

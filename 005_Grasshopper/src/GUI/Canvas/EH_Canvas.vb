@@ -1503,7 +1503,7 @@ drag_behaviour:
                 If (DoubleClick_InactiveWidget(evT)) Then Return
                 If (DoubleClick_InactiveObject(evT)) Then Return
 
-                If (Not attr_handled) Then ShowComponentSearchBox()
+                If (Not attr_handled) Then ShowComponentSearchBox(PointToScreen(e.Location))
             Catch ex As Exception
                 ASSERT(New Guid("{6460CCC4-EF70-4d24-B969-57E6714B6C1C}"), "An error occured during GH_Canvas::MouseDoubleClick()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
             End Try
@@ -1594,13 +1594,9 @@ drag_behaviour:
 #Region "Component search"
 
         ''' <summary>
-        ''' Shows the search box for a component instance at the current cursor location.
+        ''' Shows the search box for a component instance at a screen point.
         ''' </summary>
         ''' <returns>True of the query box was created, false otherwise.</returns>
-        Public Function ShowComponentSearchBox() As Boolean
-            Return ShowComponentSearchBox(Cursor.Position)
-        End Function
-
         Public Function ShowComponentSearchBox(ByVal at As Point) As Boolean
             If (IsDocument) Then
                 Dim At_cl As Point = PointToClient(at)
