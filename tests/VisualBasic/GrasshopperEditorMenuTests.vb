@@ -80,7 +80,6 @@ Public Class GrasshopperEditorMenuTests
       doc.AddObject(p, False)
       params.Add(p)
     Next
-    doc.Enabled = True
     doc.NewSolution(True)
     Return params.ToArray()
   End Function
@@ -166,6 +165,22 @@ Public Class GrasshopperEditorMenuTests
   End Sub
 
   <Fact>
+  Public Sub UndoRemovesWhatPasteAndGroupAdded()
+    Dim ed As GH_DocumentEditor = Editor()
+    Dim p As IGH_Param() = NewChain(ed)
+    Dim doc As GH_Document = Canvas.Document
+    SelectOnly(doc, p(0))
+    Click(ed, "mnuCopy")
+    Click(ed, "mnuPaste")
+    Click(ed, "mnuGroupSelection")
+    Assert.Equal(5, doc.ObjectCount)
+    Click(ed, "mnuUndo")
+    Assert.Empty(doc.Objects.OfType(Of GH_Group)())
+    Click(ed, "mnuUndo")
+    Assert.Equal(p, doc.Objects.Cast(Of IGH_Param)())
+  End Sub
+
+  <Fact>
   Public Sub GroupClusterAndArrangeTheSelection()
     Dim ed As GH_DocumentEditor = Editor()
     Dim p As IGH_Param() = NewChain(ed)
@@ -248,12 +263,15 @@ Public Class GrasshopperEditorMenuTests
   <Fact>
   Public Sub ViewAndDisplayItemsSwitchTheirSettings()
     Dim ed As GH_DocumentEditor = Editor()
-    NewChain(ed)
+    Dim p As IGH_Param() = NewChain(ed)
+    Dim box As RectangleF = p(0).Attributes.Bounds
     Dim before As Boolean() = {Grasshopper.CentralSettings.CanvasFullNames, Grasshopper.CentralSettings.CanvasObjectIcons, Grasshopper.CentralSettings.CanvasFancyWires, Grasshopper.CentralSettings.PreviewMeshEdges, Grasshopper.CentralSettings.CanvasToolbar}
     For Each name As String In {"mnuFullNames", "mnuDrawIcons", "mnuDrawFancyWires", "mnuDrawMeshEdges", "mnuShowCanvasToolbar"}
       Click(ed, name)
     Next
     Assert.Equal(before.Select(Function(b) Not b).ToArray(), {Grasshopper.CentralSettings.CanvasFullNames, Grasshopper.CentralSettings.CanvasObjectIcons, Grasshopper.CentralSettings.CanvasFancyWires, Grasshopper.CentralSettings.PreviewMeshEdges, Grasshopper.CentralSettings.CanvasToolbar})
+    ' An object drawn as an icon has the icon's height, one drawn by name the name's.
+    Assert.NotEqual(box.Height, p(0).Attributes.Bounds.Height)
     For Each name As String In {"mnuFullNames", "mnuDrawIcons", "mnuDrawFancyWires", "mnuDrawMeshEdges", "mnuShowCanvasToolbar"}
       Click(ed, name)
     Next
@@ -377,6 +395,11 @@ Public Class GrasshopperEditorMenuTests
       item.PerformClick()
       Assert.Equal(file, Canvas.Document.FilePath)
       Assert.Equal("saved", Canvas.Document.Objects.Single().NickName)
+      ' The title follows the document and its modified state.
+      Dim name As String = "Grasshopper - " & Path.GetFileNameWithoutExtension(file)
+      Assert.Equal(name, ed.Text)
+      Canvas.Document.Modified()
+      Assert.Equal(name & "*", ed.Text)
     Finally
       If System.IO.File.Exists(file) Then System.IO.File.Delete(file)
     End Try

@@ -1218,13 +1218,13 @@ check_mesh_data:
 
 drag_behaviour:
                         Dim attr_body As IGH_Attributes = Document.FindAttribute(e.CanvasLocation, False)
-                        Dim attr_grip As IGH_Attributes = Document.FindAttributeByGrip(e.CanvasLocation, False, True, False)
+                        Dim attr_grip As IGH_Attributes = Document.FindAttributeByGrip(e.CanvasLocation, False, True, True)
 
                         If (attr_body IsNot Nothing) Then
-                            ' A click that hits both the body and an input grip of the same
-                            ' attributes starts a wire rather than a drag.
-                            If (attr_grip Is attr_body) Then
-                                ActiveInteraction = New GH_WireInteraction(Me, e, attr_body.DocObject)
+                            ' A click that hits both the body and a grip of the same object
+                            ' starts a wire rather than a drag.
+                            If (attr_grip IsNot Nothing AndAlso attr_grip.GetTopLevel Is attr_body.GetTopLevel) Then
+                                ActiveInteraction = New GH_WireInteraction(Me, e, attr_grip.DocObject)
                             Else
                                 'Only allow object dragging if we have objects that can actually be dragged
                                 Dim drag_int As New GH_DragInteraction(Me, e)
@@ -1234,7 +1234,7 @@ drag_behaviour:
                                 ActiveInteraction = drag_int
                             End If
                         ElseIf (attr_grip IsNot Nothing) Then
-                            'If we clicked on an input param, then clicking and dragging out a wire
+                            'If we clicked on a param grip, then clicking and dragging out a wire
                             ActiveInteraction = New GH_WireInteraction(Me, e, attr_grip.DocObject)
                         Else
                             ActiveInteraction = New GH_WindowSelectInteraction(Me, e)
@@ -1503,6 +1503,7 @@ drag_behaviour:
                 If (DoubleClick_InactiveWidget(evT)) Then Return
                 If (DoubleClick_InactiveObject(evT)) Then Return
 
+                If (Not attr_handled) Then ShowComponentSearchBox(PointToScreen(e.Location))
             Catch ex As Exception
                 ASSERT(New Guid("{6460CCC4-EF70-4d24-B969-57E6714B6C1C}"), "An error occured during GH_Canvas::MouseDoubleClick()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
             End Try
@@ -1592,7 +1593,27 @@ drag_behaviour:
 
 #Region "Component search"
 
+        ''' <summary>
+        ''' Shows the search box for a component instance at a screen point.
+        ''' </summary>
+        ''' <returns>True of the query box was created, false otherwise.</returns>
+        Public Function ShowComponentSearchBox(ByVal at As Point) As Boolean
+            If (IsDocument) Then
+                Dim At_cl As Point = PointToClient(at)
+                Dim At_cv As PointF = Viewport.UnprojectPoint(At_cl)
+                ' Refuses to open when an object is found within 10 of the point; without a
+                ' document it always opens.
+                Dim AtObj As IGH_DocumentObject = Document.FindObject(At_cv, 10)
+                If (AtObj IsNot Nothing) Then Return False
+            End If
 
+            Dim sdlg As New GH_PopupSearchDialog()
+            ' at is in screen coordinates. The dialog is modeless and owned by the parent form.
+            sdlg.BasePoint = at
+            sdlg.Show(FindForm())
+
+            Return True
+        End Function
 
 #End Region
 
