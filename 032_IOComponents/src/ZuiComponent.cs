@@ -150,7 +150,16 @@ namespace IOComponents
 
     public virtual bool DestroyParameter(GH_ParameterSide side, int index) => CanRemoveParameter(side, index);
 
-    public virtual void VariableParameterMaintenance() { }
+    /// <summary>
+    /// Inputs read back from an archive (a saved document, a copy) take whether they are optional
+    /// from their definition, as <see cref="CreateTwin"/> does.
+    /// </summary>
+    public virtual void VariableParameterMaintenance()
+    {
+      var inputs = Inputs;
+      foreach (var param in Params.Input)
+        if (IndexOf(inputs, param.Name) is int d && d >= 0) param.Optional = inputs[d].Param.Optional;
+    }
     #endregion
 
     /// <summary>The input named <paramref name="name"/> when it is present and of type T, else null.</summary>

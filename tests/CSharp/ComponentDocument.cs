@@ -60,5 +60,55 @@ namespace Tests
     {
       return string.Join("|", obj.RuntimeMessages(level));
     }
+
+    /// <summary>The errors and warnings of the component.</summary>
+    internal static string Problems(IGH_Component c) => Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning);
+
+    /// <summary>The index of the input named so (-1 when it is not shown).</summary>
+    internal static int Input(IGH_Component c, string name) => c.Params.IndexOfInputParam(name);
+
+    /// <summary>Wires output <paramref name="output"/> of one component into the named input of another.</summary>
+    internal static void Wire(IGH_Component to, string input, IGH_Component from, int output = 0) => to.Params.Input[Input(to, input)].AddSource(from.Params.Output[output]);
+
+    /// <summary>Places the component with all its inputs and outputs shown (as added from its menu).</summary>
+    internal static IGH_Component PlaceAll(string id, GH_Document document = null)
+    {
+      var c = Place(id, document);
+      var zui = (IGH_VariableParameterComponent)c;
+      foreach (var side in new[] { GH_ParameterSide.Input, GH_ParameterSide.Output })
+      {
+        var list = side == GH_ParameterSide.Input ? c.Params.Input : c.Params.Output;
+        for (int i = 0; i <= list.Count; i++)
+          while (zui.CanInsertParameter(side, i))
+          {
+            var param = zui.CreateParameter(side, i);
+            if (side == GH_ParameterSide.Input) c.Params.RegisterInputParam(param, i); else c.Params.RegisterOutputParam(param, i);
+            i++;
+          }
+      }
+      zui.VariableParameterMaintenance();
+      return c;
+    }
+
+    /// <summary>
+    /// The document as the editor has it once it opened it from a file: saved to a .ghx file
+    /// through the kernel's archive, read back and enabled.
+    /// </summary>
+    internal static GH_Document Reopen(GH_Document document)
+    {
+      var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "saved-" + Guid.NewGuid().ToString("N") + ".ghx");
+      try
+      {
+        Assert.True(new GH_DocumentIO(document).Save(file));
+        var io = new GH_DocumentIO();
+        Assert.True(io.Open(file));
+        io.Document.Enabled = true;
+        return io.Document;
+      }
+      finally { System.IO.File.Delete(file); }
+    }
+
+    /// <summary>The component of the opened document that was saved from <paramref name="saved"/>.</summary>
+    internal static IGH_Component Opened(GH_Document document, IGH_Component saved) => (IGH_Component)document.FindObject(saved.InstanceGuid, true);
   }
 }

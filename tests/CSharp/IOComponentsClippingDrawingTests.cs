@@ -20,29 +20,7 @@ namespace Tests
     const string CreateDrawing = "{441f6e4d-0e6c-4314-89fb-de472fae58c4}";
     const string ExtractSlices = "{dae44689-2a6c-4205-a02e-1be384f08f9f}";
 
-    /// <summary>Places the component with all its inputs and outputs shown (as added from its menu).</summary>
-    static IGH_Component PlaceAll(string id, GH_Document document = null)
-    {
-      var c = Place(id, document);
-      var zui = (IGH_VariableParameterComponent)c;
-      foreach (var side in new[] { GH_ParameterSide.Input, GH_ParameterSide.Output })
-      {
-        var list = side == GH_ParameterSide.Input ? c.Params.Input : c.Params.Output;
-        for (int i = 0; i <= list.Count; i++)
-          while (zui.CanInsertParameter(side, i))
-          {
-            var param = zui.CreateParameter(side, i);
-            if (side == GH_ParameterSide.Input) c.Params.RegisterInputParam(param, i); else c.Params.RegisterOutputParam(param, i);
-            i++;
-          }
-      }
-      zui.VariableParameterMaintenance();
-      return c;
-    }
-
-    static int Input(IGH_Component c, string name) => c.Params.IndexOfInputParam(name);
     static object Output(IGH_Component c, string name) => Values(c, c.Params.IndexOfOutputParam(name)).SingleOrDefault();
-    static string Problems(IGH_Component c) => Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning);
 
     /// <summary>The kernel's geometry of a model object (a friend member of its libraries).</summary>
     static IGH_Goo GeometryOf(Grasshopper.Rhinoceros.Model.ModelObject obj) =>

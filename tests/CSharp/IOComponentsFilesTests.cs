@@ -35,30 +35,7 @@ namespace Tests
     const string ModelView = "{17f44ecd-76b0-4074-87f0-d96aa62a13ac}";
     const string ZoomExtents = "{218d6810-99a9-4e39-89a1-a11560cfdbc5}";
 
-    /// <summary>Places the component with all its inputs and outputs shown (as added from its menu).</summary>
-    static IGH_Component PlaceAll(string id, GH_Document document = null)
-    {
-      var c = Place(id, document);
-      var zui = (IGH_VariableParameterComponent)c;
-      foreach (var side in new[] { GH_ParameterSide.Input, GH_ParameterSide.Output })
-      {
-        var list = side == GH_ParameterSide.Input ? c.Params.Input : c.Params.Output;
-        for (int i = 0; i <= list.Count; i++)
-          while (zui.CanInsertParameter(side, i))
-          {
-            var param = zui.CreateParameter(side, i);
-            if (side == GH_ParameterSide.Input) c.Params.RegisterInputParam(param, i); else c.Params.RegisterOutputParam(param, i);
-            i++;
-          }
-      }
-      zui.VariableParameterMaintenance();
-      return c;
-    }
-
-    static int Input(IGH_Component c, string name) => c.Params.IndexOfInputParam(name);
     static int Output(IGH_Component c, string name) => c.Params.IndexOfOutputParam(name);
-    static string Problems(IGH_Component c) => Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning);
-    static void Wire(IGH_Component to, string input, IGH_Component from, int output = 0) => to.Params.Input[Input(to, input)].AddSource(from.Params.Output[output]);
 
     static Mesh Quad()
     {

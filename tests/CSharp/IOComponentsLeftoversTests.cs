@@ -32,29 +32,7 @@ namespace Tests
     const string ContentDetails = "{ed9fbfde-1a0d-4469-a03f-feb54ac3e5cf}";
     const string DataOutput = "{DCD23728-8E0E-4241-94B3-7CC3985031DD}";
 
-    /// <summary>Places the component with all its inputs and outputs shown (as added from its menu).</summary>
-    static IGH_Component PlaceAll(string id, GH_Document document = null)
-    {
-      var c = Place(id, document);
-      var zui = (IGH_VariableParameterComponent)c;
-      foreach (var side in new[] { GH_ParameterSide.Input, GH_ParameterSide.Output })
-      {
-        var list = side == GH_ParameterSide.Input ? c.Params.Input : c.Params.Output;
-        for (int i = 0; i <= list.Count; i++)
-          while (zui.CanInsertParameter(side, i))
-          {
-            var param = zui.CreateParameter(side, i);
-            if (side == GH_ParameterSide.Input) c.Params.RegisterInputParam(param, i); else c.Params.RegisterOutputParam(param, i);
-            i++;
-          }
-      }
-      zui.VariableParameterMaintenance();
-      return c;
-    }
-
-    static int Input(IGH_Component c, string name) => c.Params.IndexOfInputParam(name);
     static object Output(IGH_Component c, string name) => Values(c, c.Params.IndexOfOutputParam(name)).SingleOrDefault();
-    static string Problems(IGH_Component c) => Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning);
 
     [Fact]
     public void AnnotationUnitsMergeOverridesAndRejectAnUnknownFormat()

@@ -19,27 +19,6 @@ namespace Tests
     const string ContentIdentity = "{F03F9435-810E-4AFA-8A9B-ED4132554730}";
     const string ElementUserText = "{3da3fd40-b2fb-483c-8d1a-1b557eba66cd}";
 
-    /// <summary>Places the component with all its inputs and outputs shown (as added from its menu).</summary>
-    static IGH_Component PlaceAll(string id)
-    {
-      var c = Place(id);
-      var zui = (IGH_VariableParameterComponent)c;
-      foreach (var side in new[] { GH_ParameterSide.Input, GH_ParameterSide.Output })
-      {
-        var list = side == GH_ParameterSide.Input ? c.Params.Input : c.Params.Output;
-        for (int i = 0; i <= list.Count; i++)
-          while (zui.CanInsertParameter(side, i))
-          {
-            var param = zui.CreateParameter(side, i);
-            if (side == GH_ParameterSide.Input) c.Params.RegisterInputParam(param, i); else c.Params.RegisterOutputParam(param, i);
-            i++;
-          }
-      }
-      zui.VariableParameterMaintenance();
-      return c;
-    }
-
-    static int Input(IGH_Component c, string name) => c.Params.IndexOfInputParam(name);
     static object Output(IGH_Component c, string name) => Values(c, c.Params.IndexOfOutputParam(name)).Single();
 
     [Fact]

@@ -25,27 +25,6 @@ namespace Tests
     const string ModelHatchLine = "{3ed4d673-02f6-48f7-aa81-69587f83e201}";
     const string Hatch = "{3BBD57F0-D6D7-4863-AB2B-D094015B286C}";
 
-    /// <summary>Places the component with all its inputs and outputs shown (as added from its menu).</summary>
-    static IGH_Component PlaceAll(string id)
-    {
-      var c = Place(id);
-      var zui = (IGH_VariableParameterComponent)c;
-      foreach (var side in new[] { GH_ParameterSide.Input, GH_ParameterSide.Output })
-      {
-        var list = side == GH_ParameterSide.Input ? c.Params.Input : c.Params.Output;
-        for (int i = 0; i <= list.Count; i++)
-          while (zui.CanInsertParameter(side, i))
-          {
-            var param = zui.CreateParameter(side, i);
-            if (side == GH_ParameterSide.Input) c.Params.RegisterInputParam(param, i); else c.Params.RegisterOutputParam(param, i);
-            i++;
-          }
-      }
-      zui.VariableParameterMaintenance();
-      return c;
-    }
-
-    static int Input(IGH_Component c, string name) => c.Params.IndexOfInputParam(name);
     static object Output(IGH_Component c, string name) => Values(c, c.Params.IndexOfOutputParam(name)).Single();
     static string InputErrors(IGH_Component c, string name) => Messages(c.Params.Input[Input(c, name)], GH_RuntimeMessageLevel.Error);
 

@@ -159,8 +159,6 @@ namespace Tests
       finally { System.IO.File.Delete(file); }
     }
 
-    static int Input(IGH_Component c, string name) => c.Params.IndexOfInputParam(name);
-
     [Fact]
     public void RenderTexturesKeepTheColoursGivenToTheirSlots()
     {

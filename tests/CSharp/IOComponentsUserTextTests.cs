@@ -22,7 +22,6 @@ namespace Tests
     const string OrderContent = "{91f1eafc-4804-4f9f-96ad-35be27178c36}";
     const string QueryModelObjects = "{5120229F-167B-48A3-A8F9-21111D9FE4C0}";
 
-    static string Problems(IGH_Component c) => Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning);
 
     /// <summary>
     /// A curve with one user text in a new active model, and the component wired to the objects a

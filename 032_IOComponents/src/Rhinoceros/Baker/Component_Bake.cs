@@ -374,7 +374,7 @@ namespace IOComponents.Rhinoceros.Baker
                                     // object instead of adding a new one.
                                     var bookmark = stream != null && type == ContentType.Objects && sourceId < stream.Count ? ((RhinoObject)stream[sourceId]).Id : Guid.Empty;
 
-                                    var context = ((PushContentContext)(result == true ? Permissions : PushContentPermissions.Find)).Content(_ActiveObjectMap, Source, Mode == TrackingMode.Update ? ModelContentEnabler.TrackInfo.Parse(root.TrakingId) : ModelContentEnabler.TrackInfo.Empty, authority, document, new ObjectAttributes { ObjectId = Mode == TrackingMode.Update ? bookmark : Guid.Empty });
+                                    var context = ((PushContentContext)(result == true ? Permissions : PushContentPermissions.Find)).Content(_ActiveObjectMap, Source, Mode == TrackingMode.Update ? ModelContentEnabler.TrackInfo.Parse(root.TrakingId) : ModelContentEnabler.TrackInfo.Empty, authority, document, PushContentContext.CreateObjectAttributes(Mode == TrackingMode.Update ? bookmark : Guid.Empty));
                                     if (item.PushContent(context, out var runtimeId))
                                     {
                                         var id = new ModelContentId(context.Target, Guid.Parse(runtimeId));
