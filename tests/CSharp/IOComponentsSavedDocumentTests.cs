@@ -21,6 +21,18 @@ namespace Tests
     const string BakeContent = "{1FAE4C7A-D84A-4F04-8400-179E13193381}";
     const string QueryModelLayers = "{1778F81A-DBAB-422C-9D84-98A5F6D260FB}";
     const string QueryModelObjects = "{5120229F-167B-48A3-A8F9-21111D9FE4C0}";
+    const string UserText = "{3da3fd40-b2fb-483c-8d1a-1b557eba66cd}";
+    const string ConvertUnits = "{A3A15B59-10F5-4625-8086-7D36F90E7C3C}";
+    const string ModelAnnotationStyle = "{62f8596e-ad64-4012-91d4-9fde13b96442}";
+    const string ModelBlockDefinition = "{eacece94-a2fa-4c51-9461-2baa582bc403}";
+    const string ExportBlockDefinition = "{72030d3d-12fc-4f1f-8565-c924781eef67}";
+    const string ImportModel = "{4CB37955-A5A7-4251-8675-AA136CF9B84D}";
+    const string ContentViewer = "{cb8a2956-f62c-47d7-8fc2-046f58a54c18}";
+    const string DataOutput = "{DCD23728-8E0E-4241-94B3-7CC3985031DD}";
+    const string DataSignal = "{CDEB9D41-399A-4447-BAEA-E520CA743E9F}";
+    const string ObjectRenderMaterial = "{2846E179-728A-4146-B0CE-A33E7D591873}";
+
+    static object Output(IGH_Component c, string name) => Values(c, c.Params.IndexOfOutputParam(name)).SingleOrDefault();
 
     /// <summary>The document read back from its saved form and solved.</summary>
     static GH_Document Solved(GH_Document document)
@@ -103,6 +115,130 @@ namespace Tests
       Assert.Equal(model.Layers.Select(x => x.FullPath), found.Select(x => x.Path.ToString()));
       var points = Opened(opened, objects).Params.Output[0].VolatileData.AllData(true).Cast<ModelObject>();
       Assert.Equal(model.Objects.Select(x => x.Id).OrderBy(x => x), points.Select(x => x.Id.Value).OrderBy(x => x));
+    }
+
+    [Fact]
+    public void UserTextOfASavedDocumentIsSetOnABakedObjectAndReadBack()
+    {
+      var model = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = model;
+      var obj = Place(ModelObjectComponent);
+      Set(obj, Input(obj, "Geometry"), new Point3d(1, 2, 3));
+      var set = Place(UserText, obj.OnPingDocument());
+      Wire(set, "Content", obj);
+      Set(set, Input(set, "Keys"), "fire");
+      Set(set, Input(set, "Values"), "F30");
+      var get = Place(UserText, obj.OnPingDocument());
+      Wire(get, "Content", Baking(set));
+
+      var opened = Solved(obj.OnPingDocument());
+      Assert.Equal("F30", model.Objects.Single().Attributes.GetUserString("fire"));
+      Assert.Equal("fire", Output(Opened(opened, get), "Keys"));
+      Assert.Equal("F30", Output(Opened(opened, get), "Values"));
+    }
+
+    [Fact]
+    public void ConvertUnitsOfASavedDocumentTurnsMillimetresIntoMetres()
+    {
+      var c = PlaceAll(ConvertUnits);
+      Set(c, Input(c, "Data"), 1000.0);
+      Set(c, Input(c, "Source"), new ModelUnitSystem(ModelUnitSystem.Value.Millimeters));
+      Set(c, Input(c, "Target"), new ModelUnitSystem(ModelUnitSystem.Value.Meters));
+      var opened = Opened(Solved(c.OnPingDocument()), c);
+      Assert.Equal("", Problems(opened));
+      Assert.Equal(1.0, (double)Values(opened, 0).Single(), 9);
+    }
+
+    [Fact]
+    public void AnnotationStyleOfASavedDocumentIsBuiltFromItsNameAndScale()
+    {
+      var style = Place(ModelAnnotationStyle);
+      Set(style, Input(style, "Name"), "Metric");
+      Set(style, Input(style, "Scale"), 2.0);
+      var opened = Opened(Solved(style.OnPingDocument()), style);
+      Assert.Equal("", Problems(opened));
+      var result = (Grasshopper.Rhinoceros.Annotations.ModelAnnotationStyle)opened.Params.Output[0].VolatileData.AllData(true).Single();
+      Assert.Equal("Metric", result.Name.ToString());
+      Assert.Equal(2.0, result.DimensionScale.Value, 9);
+    }
+
+    [Fact]
+    public void ExporterOfASavedDocumentWritesAModelFileAnotherReadsBack()
+    {
+      var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "exported-" + System.Guid.NewGuid().ToString("N") + ".3dm");
+      try
+      {
+        var block = Place(ModelBlockDefinition);
+        Set(block, Input(block, "Objects"), new GH_Point(new Point3d(1, 2, 3)));
+        Set(block, Input(block, "Name"), "Part");
+        var export = PlaceAll(ExportBlockDefinition, block.OnPingDocument());
+        Wire(export, "Block Definition", block);
+        Set(export, Input(export, "File Path"), file);
+        Set(export, Input(export, "Export"), true);
+        Assert.Equal("", Problems(Opened(Solved(block.OnPingDocument()), export)));
+
+        var import = PlaceAll(ImportModel);
+        Set(import, Input(import, "File Path"), file);
+        Set(import, Input(import, "Import"), true);
+        var opened = Opened(Solved(import.OnPingDocument()), import);
+        Assert.Equal("", Problems(opened));
+        var objects = opened.Params.Output[opened.Params.IndexOfOutputParam("Objects")].VolatileData.AllData(true).Cast<ModelObject>();
+        Assert.Equal(new Point3d(1, 2, 3), objects.Single().BoundingBox.Min);
+      }
+      finally { System.IO.File.Delete(file); }
+    }
+
+    [Fact]
+    public void ContentViewerOfASavedDocumentShowsItsNumber()
+    {
+      var doc = new GH_Document();
+      var viewer = (IOComponents.ContentViewers.ContentViewer)Grasshopper.Instances.ComponentServer.EmitObject(new System.Guid(ContentViewer));
+      var source = new Grasshopper.Kernel.Parameters.Param_Number();
+      source.PersistentData.Append(new GH_Number(2.5));
+      doc.AddObject(source, false);
+      doc.AddObject(viewer, false);
+      viewer.AddSource(source);
+      var opened = (IOComponents.ContentViewers.ContentViewer)Solved(doc).FindObject(viewer.InstanceGuid, true);
+      Assert.Contains("2.5", opened.Message);
+    }
+
+    [Fact]
+    public void DataOutputAndSignalOfASavedDocumentPassTheirData()
+    {
+      var file = System.IO.Path.GetTempFileName();
+      try
+      {
+        var output = Place(DataOutput);
+        output.Params.Input[0].NickName = "A";
+        Set(output, 0, 1.5, 2.5);
+        output.GetType().GetProperty("Destination").SetValue(output, file);
+        var signal = Place(DataSignal, output.OnPingDocument());
+        Set(signal, Input(signal, "Pass"), true);
+        Set(signal, Input(signal, "Stream 0"), 7.0);
+
+        var opened = Solved(output.OnPingDocument());
+        Assert.Equal("", Problems(Opened(opened, output)));
+        var archive = new GH_IO.Serialization.GH_Archive();
+        Assert.True(archive.Deserialize_Binary(System.IO.File.ReadAllBytes(file)));
+        Assert.Equal("A", archive.GetRootNode.FindChunk("Data").FindChunk("Tree", 0).GetString("Name"));
+
+        // The signal lets the stream through in the solution it schedules.
+        var passed = Opened(opened, signal);
+        for (int i = 0; i < 200 && Values(passed, 1).Count == 0; i++) { System.Threading.Thread.Sleep(10); Rhino.RhinoApp.Wait(); }
+        Assert.Equal(new object[] { 7.0 }, Values(passed, 1).ToArray());
+      }
+      finally { System.IO.File.Delete(file); }
+    }
+
+    [Fact]
+    public void RenderMaterialOfASavedDocumentTakesItsSource()
+    {
+      var c = PlaceAll(ObjectRenderMaterial);
+      Set(c, Input(c, "Source"), 0);
+      var opened = Opened(Solved(c.OnPingDocument()), c);
+      Assert.Equal("", Problems(opened));
+      Assert.Equal((int)Rhino.DocObjects.ObjectMaterialSource.MaterialFromLayer, System.Convert.ToInt32(Output(opened, "Source")));
+      Assert.IsAssignableFrom<Grasshopper.Rhinoceros.Render.ObjectRenderMaterial>(opened.Params.Output[0].VolatileData.AllData(true).Single());
     }
   }
 }

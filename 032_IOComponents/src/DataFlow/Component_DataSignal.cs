@@ -122,7 +122,7 @@ namespace IOComponents.DataFlow
         if (CanInsertParameter(GH_ParameterSide.Output, varIndex))
         {
           var param = CreateParameter(GH_ParameterSide.Output, varIndex);
-          if (CentralSettings.CanvasFullNames)
+          if (Grasshopper.CentralSettings.CanvasFullNames)
             param.NickName = param.Name;
 
           Params.RegisterOutputParam(param, varIndex);
