@@ -102,6 +102,41 @@ Public Class MathComponentsTests
     Assert.NotEmpty(bad.RuntimeMessages(GH_RuntimeMessageLevel.Error))
   End Sub
 
+  ''' <summary>
+  ''' The component as it stands in its document once the editor opened it from its saved form:
+  ''' written to a .ghx file through the kernel's archive, read back and solved.
+  ''' </summary>
+  Private Shared Function Reopened(ByVal component As IGH_Component) As IGH_Component
+    Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "math_" & Guid.NewGuid().ToString("N") & ".ghx")
+    Try
+      Assert.True(New GH_DocumentIO(component.OnPingDocument()).Save(file))
+      Dim io As New GH_DocumentIO()
+      Assert.True(io.Open(file))
+      io.Document.Enabled = True
+      io.Document.NewSolution(False)
+      Return DirectCast(io.Document.FindObject(component.InstanceGuid, True), IGH_Component)
+    Finally
+      IO.File.Delete(file)
+    End Try
+  End Function
+
+  <Fact>
+  Public Sub ExpressionOfASavedDocumentEvaluatesItsFormulaWithItsVariables()
+    Const Expression As String = "{B3874450-B6E1-4fb9-9ABB-C22C61D6E9F8}"
+    Dim opened As IGH_Component = Reopened(Solve(Expression, New GH_String("a*b+1"), New GH_Number(3.0), New GH_Number(4.0)))
+    Assert.Equal(13.0, CDbl(Values(opened, 0).Single()), 12)
+    ' Each variable is named by its input's nickname.
+    opened.Params.Input(2).NickName = "c"
+    opened.ExpireSolution(False)
+    opened.OnPingDocument().NewSolution(False)
+    Assert.Contains("Expression generated an error", Messages(opened, GH_RuntimeMessageLevel.Error))
+    Assert.Empty(Values(opened, 0))
+    ' A formula that does not parse is reported on the component.
+    Dim bad As IGH_Component = Reopened(Solve(Expression, New GH_String("a*+"), New GH_Number(3.0), New GH_Number(4.0)))
+    Assert.Empty(Values(bad, 0))
+    Assert.NotEmpty(bad.RuntimeMessages(GH_RuntimeMessageLevel.Error))
+  End Sub
+
   <Fact>
   Public Sub DomainsAndRemapping()
     Dim domain As IGH_Component = Solve("{D1A28E95-CF96-4936-BF34-8BF142D731BF}", New GH_Number(10.0), New GH_Number(2.0))

@@ -85,6 +85,15 @@ Namespace EquationComponents
         ''' </summary>
         ''' <param name="DA">The DA object is used to retrieve from inputs and store in outputs.</param>
         Protected Overrides Sub SolveInstance(ByVal DA As Grasshopper.Kernel.IGH_DataAccess)
+            SolveExpression(Me, DA, m_CachedExpression, m_CachedQueue)
+        End Sub
+
+        ''' <summary>
+        ''' Evaluates the expression of input 0 of the owner with its expression variable inputs, each
+        ''' named by its nickname, into output 0. The cache belongs to the owner.
+        ''' </summary>
+        Friend Shared Sub SolveExpression(ByVal owner As GH_Component, ByVal DA As Grasshopper.Kernel.IGH_DataAccess, ByRef m_CachedExpression As String, ByRef m_CachedQueue As Queue(Of GH_ParserSymbol))
+            Dim Params As GH_ComponentParamServer = owner.Params
             'Retrieve the expression string.
             Dim sExp As GH_String = Nothing
 
@@ -98,7 +107,7 @@ Namespace EquationComponents
                     ' An invalid nickname is only reported, not skipped, and it is still bound as
                     ' a variable below.
                     If (GH_ExpressionParser.IsValidVariableName(p.NickName) = False) Then
-                        MyBase.AddRuntimeMessage(GH_RuntimeMessageLevel.Error, String.Format("Parameter name {0} is not a valid expression syntax variable name", p.NickName))
+                        owner.AddRuntimeMessage(GH_RuntimeMessageLevel.Error, String.Format("Parameter name {0} is not a valid expression syntax variable name", p.NickName))
                     End If
                 End If
             Next
@@ -160,7 +169,7 @@ Namespace EquationComponents
                     Next
 
                     sVariables = sVariables.TrimEnd(",".ToCharArray())
-                    AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, String.Format("Equation failed to return a value for: {0}", sVariables))
+                    owner.AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, String.Format("Equation failed to return a value for: {0}", sVariables))
                 Else
                     DA.SetData(0, ghVariant.ToGoo)
                 End If
@@ -171,7 +180,7 @@ Namespace EquationComponents
                     sVariables &= String.Format(" {0},", oArg.ToString())
                 Next
                 sVariables = sVariables.TrimEnd(",".ToCharArray())
-                AddRuntimeMessage(GH_RuntimeMessageLevel.Error, String.Format("Expression generated an error for ({0}): {1}", sVariables, ex.Message))
+                owner.AddRuntimeMessage(GH_RuntimeMessageLevel.Error, String.Format("Expression generated an error for ({0}): {1}", sVariables, ex.Message))
             End Try
         End Sub
 

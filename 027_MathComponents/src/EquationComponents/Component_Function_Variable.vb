@@ -52,8 +52,11 @@ Namespace EquationComponents
       pManager.Register_GenericParam("Result", "r", "Expression result")
     End Sub
 
-    Protected Overrides Sub SolveInstance(ByVal DA As Grasshopper.Kernel.IGH_DataAccess)
+    Private m_CachedExpression As String = Nothing
+    Private m_CachedQueue As Queue(Of Grasshopper.Kernel.Expressions.GH_ParserSymbol)
 
+    Protected Overrides Sub SolveInstance(ByVal DA As Grasshopper.Kernel.IGH_DataAccess)
+      Component_AbstractFunction.SolveExpression(Me, DA, m_CachedExpression, m_CachedQueue)
     End Sub
 
     ' Variable Parameter interface
