@@ -175,6 +175,22 @@ namespace Tests
       Assert.Equal("", Messages(access, GH_RuntimeMessageLevel.Error));
     }
 
+    [Fact]
+    public void CacheAccessOfASavedDocumentGivesEveryItemOfAKeyBesideAKeyWithNoData()
+    {
+      var document = new GH_Document();
+      var cache = Place(Cache, document);
+      var access = Place(CacheAccess, document);
+      Set(cache, 0, "k1");
+      Set(cache, 1, 1, 2, 3);
+      access.Params.Input[0].AddSource(cache.Params.Output[1]);
+      // The tree the first key gives is not overwritten by the null of the key with no data.
+      Set(access, 1, "k1", "nokey");
+      var opened = Opened(Reopen(document), access);
+      opened.OnPingDocument().NewSolution(false);
+      Assert.Equal(new object[] { 1, 2, 3 }, Values(opened, 0).ToArray());
+    }
+
     static bool SplitLargeCells(Interval x, Interval y) { return x.Length > 0.3; }
 
     [Fact]

@@ -1748,6 +1748,8 @@ Namespace Grasshopper.Kernel
             Private m_branch_index As New List(Of Integer) ' currently active branch index
             Private m_branch_ref As New List(Of IList) ' reference to the data of the current branch
             Private m_param_set As New List(Of Boolean)
+            ' Outputs given a whole tree in this solution: no later iteration fills them with nulls.
+            Private ReadOnly m_tree_set As New HashSet(Of Integer)
 
 #End Region
 
@@ -2251,6 +2253,7 @@ Namespace Grasshopper.Kernel
                 Dim pRef As IGH_Param = m_Parent.Params.Output(Param_Index)
                 If pRef Is Nothing Then ASSERT(New Guid("{1D14E997-C203-4de5-9472-60B4118D1824}"), String.Format("Output parameter Index [{0}] does not exist.", Param_Index)) : Return False
                 m_param_set(Param_Index) = True
+                m_tree_set.Add(Param_Index)
                 ' Merging ignores the current path and item index; the whole tree goes into the
                 ' output as it is.
                 Return data_tree.MergeWithParameter(pRef)
@@ -2264,6 +2267,7 @@ Namespace Grasshopper.Kernel
                     Return False
                 End If
                 m_param_set(Param_Index) = True
+                m_tree_set.Add(Param_Index)
                 Return m_Parent.Params.Output(Param_Index).AddVolatileDataTree(tree)
             End Function
 
@@ -2312,11 +2316,12 @@ Namespace Grasshopper.Kernel
             ''' <summary>
             ''' Every output not written in this iteration gets a null entry at the current
             ''' position, or a null list in its sub-branch once extruded. Each output thereby keeps
-            ''' one slot per iteration and stays aligned with the inputs.
+            ''' one slot per iteration and stays aligned with the inputs. An output given a tree through
+            ''' SetDataTree in this solution holds that tree as it is and gets no nulls.
             ''' </summary>
             Public Sub EnsureAssignments()
                 For i As Integer = 0 To m_param_set.Count - 1
-                    If m_param_set(i) Then Continue For
+                    If m_param_set(i) OrElse m_tree_set.Contains(i) Then Continue For
 
                     Dim targetPath As Grasshopper.Kernel.Data.GH_Path = m_stream.path
                     Dim targetIndex As Integer = m_stream.index
