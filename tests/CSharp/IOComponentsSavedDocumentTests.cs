@@ -224,7 +224,7 @@ namespace Tests
 
         // The signal lets the stream through in the solution it schedules.
         var passed = Opened(opened, signal);
-        for (int i = 0; i < 200 && Values(passed, 1).Count == 0; i++) { System.Threading.Thread.Sleep(10); Rhino.RhinoApp.Wait(); }
+        for (int i = 0; i < 500 && Values(passed, 1).Count == 0; i++) { System.Threading.Thread.Sleep(20); Rhino.RhinoApp.Wait(); }
         Assert.Equal(new object[] { 7.0 }, Values(passed, 1).ToArray());
       }
       finally { System.IO.File.Delete(file); }
