@@ -1,0 +1,244 @@
+using System.Linq;
+using Grasshopper.Kernel;
+using Grasshopper.Kernel.Types;
+using Grasshopper.Rhinoceros;
+using Grasshopper.Rhinoceros.Model;
+using Rhino.Geometry;
+using Xunit;
+using static Tests.ComponentDocument;
+
+namespace Tests
+{
+  /// <summary>
+  /// The model and IO components of part 032 in documents read back from their saved form, as the
+  /// editor has them after opening a file: their inputs are rebuilt from the file.
+  /// </summary>
+  [Collection("Host commands")]
+  public class IOComponentsSavedDocumentTests
+  {
+    const string ModelLayerComponent = "{b4610792-5911-4b2e-b564-724d9b5b1494}";
+    const string ModelObjectComponent = "{d7071c97-bc7f-4966-beba-b7110064eebf}";
+    const string BakeContent = "{1FAE4C7A-D84A-4F04-8400-179E13193381}";
+    const string QueryModelLayers = "{1778F81A-DBAB-422C-9D84-98A5F6D260FB}";
+    const string QueryModelObjects = "{5120229F-167B-48A3-A8F9-21111D9FE4C0}";
+    const string UserText = "{3da3fd40-b2fb-483c-8d1a-1b557eba66cd}";
+    const string ConvertUnits = "{A3A15B59-10F5-4625-8086-7D36F90E7C3C}";
+    const string ModelAnnotationStyle = "{62f8596e-ad64-4012-91d4-9fde13b96442}";
+    const string ModelBlockDefinition = "{eacece94-a2fa-4c51-9461-2baa582bc403}";
+    const string ExportBlockDefinition = "{72030d3d-12fc-4f1f-8565-c924781eef67}";
+    const string ImportModel = "{4CB37955-A5A7-4251-8675-AA136CF9B84D}";
+    const string ContentViewer = "{cb8a2956-f62c-47d7-8fc2-046f58a54c18}";
+    const string DataOutput = "{DCD23728-8E0E-4241-94B3-7CC3985031DD}";
+    const string DataSignal = "{CDEB9D41-399A-4447-BAEA-E520CA743E9F}";
+    const string ObjectRenderMaterial = "{2846E179-728A-4146-B0CE-A33E7D591873}";
+
+    static object Output(IGH_Component c, string name) => Values(c, c.Params.IndexOfOutputParam(name)).SingleOrDefault();
+
+    /// <summary>The document read back from its saved form and solved.</summary>
+    static GH_Document Solved(GH_Document document)
+    {
+      var opened = Reopen(document);
+      opened.NewSolution(false);
+      return opened;
+    }
+
+    /// <summary>A Bake Content component with its Bake input added and set, baking what the source gives.</summary>
+    static IGH_Component Baking(IGH_Component source)
+    {
+      var bake = Place(BakeContent, source.OnPingDocument());
+      var zui = (IGH_VariableParameterComponent)bake;
+      bake.Params.RegisterInputParam(zui.CreateParameter(GH_ParameterSide.Input, 1), 1);
+      Set(bake, Input(bake, "Bake"), true);
+      Wire(bake, "Content", source);
+      return bake;
+    }
+
+    [Fact]
+    public void BakeOfASavedDocumentPutsNamedColouredPointsOnTheirLayerAndTheHostExportsThem()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var layer = Place(ModelLayerComponent);
+        Set(layer, Input(layer, "Name"), "IO_Layer_A");
+        var obj = Place(ModelObjectComponent, layer.OnPingDocument());
+        Set(obj, Input(obj, "Geometry"), new Point3d(1, 2, 3), new Point3d(4, 5, 6));
+        Set(obj, Input(obj, "Name"), "PtA", "PtB");
+        Wire(obj, "Layer", layer);
+        var colours = new Grasshopper.Kernel.Parameters.Param_Colour();
+        colours.PersistentData.AppendRange(new[] { new GH_Colour(System.Drawing.Color.Red), new GH_Colour(System.Drawing.Color.Blue) });
+        obj.OnPingDocument().AddObject(colours, false);
+        obj.Params.Input[Input(obj, "Display")].AddSource(colours);
+        var bake = Baking(obj);
+
+        Assert.Equal("", Problems(Opened(Solved(obj.OnPingDocument()), bake)));
+        var baked = s.Doc.Objects.OrderBy(x => x.Attributes.Name).ToArray();
+        Assert.Equal(new[] { System.Drawing.Color.Red.ToArgb(), System.Drawing.Color.Blue.ToArgb() }, baked.Select(x => x.Attributes.ObjectColor.ToArgb()));
+
+        var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "baked-" + System.Guid.NewGuid().ToString("N") + ".3dm");
+        try
+        {
+          s.Run("-Export " + file);
+          var model = Rhino.FileIO.File3dm.Read(file);
+          var index = model.AllLayers.Single(x => x.Name == "IO_Layer_A").Index;
+          var points = model.Objects.OrderBy(x => x.Attributes.Name).ToArray();
+          Assert.Equal(new[] { "PtA", "PtB" }, points.Select(x => x.Attributes.Name));
+          Assert.Equal(new[] { new Point3d(1, 2, 3), new Point3d(4, 5, 6) }, points.Select(x => ((Point)x.Geometry).Location));
+          Assert.All(points, x => Assert.Equal(index, x.Attributes.LayerIndex));
+        }
+        finally { System.IO.File.Delete(file); }
+      }
+    }
+
+    [Fact]
+    public void ModelObjectOfASavedDocumentWarnsOfAnInvalidName()
+    {
+      var obj = Place(ModelObjectComponent);
+      Set(obj, Input(obj, "Geometry"), new Point3d(1, 2, 3));
+      Set(obj, Input(obj, "Name"), "bad{name}");
+      var opened = Opened(Solved(obj.OnPingDocument()), obj);
+      Assert.Contains("'bad{name}' is not a valid object name", Messages(opened, GH_RuntimeMessageLevel.Warning));
+      Assert.Empty(Values(opened, 0));
+    }
+
+    [Fact]
+    public void QueriesOfASavedDocumentListTheModelsLayerAndPoints()
+    {
+      var model = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = model;
+      model.Objects.AddPoint(new Point3d(1, 2, 3));
+      model.Objects.AddPoint(new Point3d(4, 5, 6));
+      var layers = Place(QueryModelLayers);
+      var objects = Place(QueryModelObjects, layers.OnPingDocument());
+      var opened = Solved(layers.OnPingDocument());
+
+      var found = Opened(opened, layers).Params.Output[0].VolatileData.AllData(true).Cast<ModelContent>();
+      Assert.Equal(model.Layers.Select(x => x.FullPath), found.Select(x => x.Path.ToString()));
+      var points = Opened(opened, objects).Params.Output[0].VolatileData.AllData(true).Cast<ModelObject>();
+      Assert.Equal(model.Objects.Select(x => x.Id).OrderBy(x => x), points.Select(x => x.Id.Value).OrderBy(x => x));
+    }
+
+    [Fact]
+    public void UserTextOfASavedDocumentIsSetOnABakedObjectAndReadBack()
+    {
+      var model = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = model;
+      var obj = Place(ModelObjectComponent);
+      Set(obj, Input(obj, "Geometry"), new Point3d(1, 2, 3));
+      var set = Place(UserText, obj.OnPingDocument());
+      Wire(set, "Content", obj);
+      Set(set, Input(set, "Keys"), "fire");
+      Set(set, Input(set, "Values"), "F30");
+      var get = Place(UserText, obj.OnPingDocument());
+      Wire(get, "Content", Baking(set));
+
+      var opened = Solved(obj.OnPingDocument());
+      Assert.Equal("F30", model.Objects.Single().Attributes.GetUserString("fire"));
+      Assert.Equal("fire", Output(Opened(opened, get), "Keys"));
+      Assert.Equal("F30", Output(Opened(opened, get), "Values"));
+    }
+
+    [Fact]
+    public void ConvertUnitsOfASavedDocumentTurnsMillimetresIntoMetres()
+    {
+      var c = PlaceAll(ConvertUnits);
+      Set(c, Input(c, "Data"), 1000.0);
+      Set(c, Input(c, "Source"), new ModelUnitSystem(ModelUnitSystem.Value.Millimeters));
+      Set(c, Input(c, "Target"), new ModelUnitSystem(ModelUnitSystem.Value.Meters));
+      var opened = Opened(Solved(c.OnPingDocument()), c);
+      Assert.Equal("", Problems(opened));
+      Assert.Equal(1.0, (double)Values(opened, 0).Single(), 9);
+    }
+
+    [Fact]
+    public void AnnotationStyleOfASavedDocumentIsBuiltFromItsNameAndScale()
+    {
+      var style = Place(ModelAnnotationStyle);
+      Set(style, Input(style, "Name"), "Metric");
+      Set(style, Input(style, "Scale"), 2.0);
+      var opened = Opened(Solved(style.OnPingDocument()), style);
+      Assert.Equal("", Problems(opened));
+      var result = (Grasshopper.Rhinoceros.Annotations.ModelAnnotationStyle)opened.Params.Output[0].VolatileData.AllData(true).Single();
+      Assert.Equal("Metric", result.Name.ToString());
+      Assert.Equal(2.0, result.DimensionScale.Value, 9);
+    }
+
+    [Fact]
+    public void ExporterOfASavedDocumentWritesAModelFileAnotherReadsBack()
+    {
+      var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "exported-" + System.Guid.NewGuid().ToString("N") + ".3dm");
+      try
+      {
+        var block = Place(ModelBlockDefinition);
+        Set(block, Input(block, "Objects"), new GH_Point(new Point3d(1, 2, 3)));
+        Set(block, Input(block, "Name"), "Part");
+        var export = PlaceAll(ExportBlockDefinition, block.OnPingDocument());
+        Wire(export, "Block Definition", block);
+        Set(export, Input(export, "File Path"), file);
+        Set(export, Input(export, "Export"), true);
+        Assert.Equal("", Problems(Opened(Solved(block.OnPingDocument()), export)));
+
+        var import = PlaceAll(ImportModel);
+        Set(import, Input(import, "File Path"), file);
+        Set(import, Input(import, "Import"), true);
+        var opened = Opened(Solved(import.OnPingDocument()), import);
+        Assert.Equal("", Problems(opened));
+        var objects = opened.Params.Output[opened.Params.IndexOfOutputParam("Objects")].VolatileData.AllData(true).Cast<ModelObject>();
+        Assert.Equal(new Point3d(1, 2, 3), objects.Single().BoundingBox.Min);
+      }
+      finally { System.IO.File.Delete(file); }
+    }
+
+    [Fact]
+    public void ContentViewerOfASavedDocumentShowsItsNumber()
+    {
+      var doc = new GH_Document();
+      var viewer = (IOComponents.ContentViewers.ContentViewer)Grasshopper.Instances.ComponentServer.EmitObject(new System.Guid(ContentViewer));
+      var source = new Grasshopper.Kernel.Parameters.Param_Number();
+      source.PersistentData.Append(new GH_Number(2.5));
+      doc.AddObject(source, false);
+      doc.AddObject(viewer, false);
+      viewer.AddSource(source);
+      var opened = (IOComponents.ContentViewers.ContentViewer)Solved(doc).FindObject(viewer.InstanceGuid, true);
+      Assert.Contains("2.5", opened.Message);
+    }
+
+    [Fact]
+    public void DataOutputAndSignalOfASavedDocumentPassTheirData()
+    {
+      var file = System.IO.Path.GetTempFileName();
+      try
+      {
+        var output = Place(DataOutput);
+        output.Params.Input[0].NickName = "A";
+        Set(output, 0, 1.5, 2.5);
+        output.GetType().GetProperty("Destination").SetValue(output, file);
+        var signal = Place(DataSignal, output.OnPingDocument());
+        Set(signal, Input(signal, "Pass"), true);
+        Set(signal, Input(signal, "Stream 0"), 7.0);
+
+        var opened = Solved(output.OnPingDocument());
+        Assert.Equal("", Problems(Opened(opened, output)));
+        var archive = new GH_IO.Serialization.GH_Archive();
+        Assert.True(archive.Deserialize_Binary(System.IO.File.ReadAllBytes(file)));
+        Assert.Equal("A", archive.GetRootNode.FindChunk("Data").FindChunk("Tree", 0).GetString("Name"));
+
+        // The signal lets the stream through in the solution it schedules.
+        var passed = Opened(opened, signal);
+        for (int i = 0; i < 500 && Values(passed, 1).Count == 0; i++) { System.Threading.Thread.Sleep(20); Rhino.RhinoApp.Wait(); }
+        Assert.Equal(new object[] { 7.0 }, Values(passed, 1).ToArray());
+      }
+      finally { System.IO.File.Delete(file); }
+    }
+
+    [Fact]
+    public void RenderMaterialOfASavedDocumentTakesItsSource()
+    {
+      var c = PlaceAll(ObjectRenderMaterial);
+      Set(c, Input(c, "Source"), 0);
+      var opened = Opened(Solved(c.OnPingDocument()), c);
+      Assert.Equal("", Problems(opened));
+      Assert.Equal((int)Rhino.DocObjects.ObjectMaterialSource.MaterialFromLayer, System.Convert.ToInt32(Output(opened, "Source")));
+      Assert.IsAssignableFrom<Grasshopper.Rhinoceros.Render.ObjectRenderMaterial>(opened.Params.Output[0].VolatileData.AllData(true).Single());
+    }
+  }
+}
