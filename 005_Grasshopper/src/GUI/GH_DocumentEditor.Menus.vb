@@ -428,7 +428,8 @@ Namespace Grasshopper.GUI
       Canvas.Refresh()
     End Sub
     ''' <summary>
-    ''' Replaces the selection by one cluster object that holds a copy of it.
+    ''' Replaces the selection by one cluster object that holds a copy of it. Each param inside
+    ''' wired across the selection's edge gets a hook, and those wires run through the cluster.
     ''' </summary>
     Private Sub mnuClusterSelection_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuClusterSelection.Click
       If Not Canvas.IsDocument OrElse Canvas.Document.SelectedCount = 0 Then Return
@@ -436,11 +437,44 @@ Namespace Grasshopper.GUI
       Dim io As New GH_DocumentIO(doc)
       If Not io.Copy(GH_ClipboardType.Local, True) OrElse Not io.Paste(GH_ClipboardType.Local) Then Return
       Dim inner As GH_Document = io.Document
+      inner.DestroyProxySources()
+      ' The outside params of each new hook: its sources (input hook) or recipients (output hook).
+      Dim outside As New Dictionary(Of Guid, List(Of IGH_Param))
+      Dim edge As New GH_ConnectivityDisparity(doc.CreateConnectivityDiagram(), inner.CreateConnectivityDiagram())
+      For Each id As Guid In edge.SubNodes
+        Dim param As IGH_Param = inner.FindParameter(id)
+        Dim sources As List(Of Guid) = edge.ExternalInputs(id)
+        If sources.Count > 0 Then
+          Dim hook As New GH_ClusterInputHook(param)
+          inner.AddObject(hook, False, Integer.MaxValue)
+          outside(hook.InstanceGuid) = sources.Select(Function(s) doc.FindParameter(s)).ToList()
+        End If
+        Dim recipients As List(Of Guid) = edge.ExternalOutputs(id)
+        If recipients.Count > 0 Then
+          Dim hook As New GH_ClusterOutputHook(param)
+          inner.AddObject(hook, False, Integer.MaxValue)
+          outside(hook.InstanceGuid) = recipients.Select(Function(r) doc.FindParameter(r)).ToList()
+        End If
+      Next
       inner.CreateAutomaticClusterHooks()
       Dim box As RectangleF = doc.BoundingBox(True)
       Dim cluster As New GH_Cluster()
       cluster.SetInternalDocument(inner)
       cluster.Attributes.Pivot = New PointF(box.X + 0.5F * box.Width, box.Y + 0.5F * box.Height)
+      Dim hooks As IGH_Param() = If(inner.ClusterInputHooks(), {})
+      For i As Integer = 0 To hooks.Length - 1
+        If Not outside.ContainsKey(hooks(i).InstanceGuid) Then Continue For
+        For Each source As IGH_Param In outside(hooks(i).InstanceGuid)
+          cluster.Params.Input(i).AddSource(source)
+        Next
+      Next
+      hooks = If(inner.ClusterOutputHooks(), {})
+      For i As Integer = 0 To hooks.Length - 1
+        If Not outside.ContainsKey(hooks(i).InstanceGuid) Then Continue For
+        For Each recipient As IGH_Param In outside(hooks(i).InstanceGuid)
+          recipient.ReplaceSource(hooks(i).Sources(0).InstanceGuid, cluster.Params.Output(i))
+        Next
+      Next
       DeleteSelection()
       doc.AddObject(cluster, False)
       doc.NewSolution(False)

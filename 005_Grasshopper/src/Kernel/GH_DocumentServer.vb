@@ -80,7 +80,8 @@ Namespace Grasshopper.Kernel
     Public Sub RemoveDocument(ByVal doc As GH_Document)
       If Not m_documents.Remove(doc) Then Return
       RaiseEvent DocumentRemoved(Me, doc)
-      doc.Dispose()
+      ' The inside of a cluster, opened for editing, goes back to its cluster.
+      If doc.Owner IsNot Nothing Then doc.Owner.DocumentClosed(doc) Else doc.Dispose()
     End Sub
 
     ''' <summary>Removes the document from the list without disposing of it.</summary>

@@ -40,6 +40,8 @@ Namespace Grasshopper.GUI.Canvas
           AddHandler value.ObjectsAdded, AddressOf RelayObjectsAdded
           AddHandler value.ObjectsDeleted, AddressOf RelayObjectsDeleted
           AddHandler value.SettingsChanged, AddressOf RelaySettingsChanged
+          ' Clusters edited inside since this document was last shown take up the changes.
+          value.UpdateAllSubsidiaries()
         End If
         RaiseEvent DocumentChanged(Me, New GH_CanvasDocumentChangedEventArgs(old, value))
         Regen()

@@ -8,9 +8,11 @@ Namespace Grasshopper.Kernel.Special
   ''' A component that holds a document of its own. The cluster is identified by the id of that
   ''' document and, when it was loaded from a file, by the file path. Each input hook of the inner
   ''' document is an input of the cluster and each output hook an output, in the hooks' order.
+  ''' The cluster owns that document: opened for editing, its changes come back to the cluster.
   ''' </summary>
   Public Class GH_Cluster
     Inherits GH_Component
+    Implements IGH_DocumentOwner
 
     Friend m_internalDocument As GH_Document
     Private m_documentId As Guid = Guid.Empty
@@ -21,6 +23,10 @@ Namespace Grasshopper.Kernel.Special
 
     Public Sub New()
       MyBase.New("Cluster", "Cluster", "Contains a cluster of objects", "Params", "Util")
+    End Sub
+
+    Public Overrides Sub CreateAttributes()
+      m_attributes = New GH_ClusterAttributes(Me)
     End Sub
 
     Public Overrides ReadOnly Property ComponentGuid As Guid
@@ -42,6 +48,7 @@ Namespace Grasshopper.Kernel.Special
     ''' </summary>
     Public Sub SetInternalDocument(ByVal document As GH_Document)
       m_internalDocument = document
+      If document IsNot Nothing Then document.Owner = Me
       m_documentId = If(document Is Nothing, Guid.Empty, document.DocumentID)
       Params.Clear()
       m_inputIds.Clear()
@@ -72,6 +79,8 @@ Namespace Grasshopper.Kernel.Special
       Dim param As IGH_Param
       If wired.Count = 1 AndAlso Not TypeOf wired(0) Is GH_ClusterHook Then
         param = GH_ComponentParamServer.CreateDuplicate(wired(0))
+        ' The copy's wires are the inside ones; the cluster's own are made outside.
+        param.RemoveAllSources()
       Else
         param = New Param_GenericObject()
         param.Name = String.Format("{0} {1}", name, index + 1)
@@ -159,15 +168,15 @@ Namespace Grasshopper.Kernel.Special
       Next
     End Sub
 
-    ''' <summary>The internal document goes in a chunk of its own, with the parameters.</summary>
+    ''' <summary>The internal document goes in a chunk of its own; the component writes the parameters.</summary>
     Public Overrides Function Write(ByVal writer As GH_IWriter) As Boolean
       If m_internalDocument IsNot Nothing Then m_internalDocument.Write(writer.CreateChunk("InternalDocument"))
-      Params.WriteAllParameterData(writer)
       Return MyBase.Write(writer)
     End Function
 
     ''' <summary>
-    ''' Reads the internal document back and pairs its hooks with the parameters read.
+    ''' Reads the internal document back; the parameters made for its hooks then read their own
+    ''' data (and wires).
     ''' </summary>
     Public Overrides Function Read(ByVal reader As GH_IReader) As Boolean
       Dim chunk As GH_IReader = reader.FindChunk("InternalDocument")
@@ -179,12 +188,20 @@ Namespace Grasshopper.Kernel.Special
           reader.AddMessage("Cluster deserialization failed", GH_Message_Type.error)
         End If
       End If
-      Dim inputIds As New List(Of Guid)(m_inputIds)
-      Dim outputIds As New List(Of Guid)(m_outputIds)
-      If Not Params.ReadAllParameterData(reader) Then Return False
-      m_inputIds.Clear() : m_inputIds.AddRange(inputIds)
-      m_outputIds.Clear() : m_outputIds.AddRange(outputIds)
       Return MyBase.Read(reader)
+    End Function
+
+    ''' <summary>A change made inside, once the editor is back on the outer document, solves the cluster again.</summary>
+    Public Sub DocumentModified(ByVal document As GH_Document) Implements IGH_DocumentOwner.DocumentModified
+      document.IsModified = False
+      ExpireSolution(True)
+    End Sub
+    ''' <summary>Closing the inside on the canvas keeps it: it is the cluster's.</summary>
+    Public Sub DocumentClosed(ByVal document As GH_Document) Implements IGH_DocumentOwner.DocumentClosed
+      If document.IsModified Then DocumentModified(document)
+    End Sub
+    Public Function OwnerDocument() As GH_Document Implements IGH_DocumentOwner.OwnerDocument
+      Return OnPingDocument()
     End Function
   End Class
 End Namespace
