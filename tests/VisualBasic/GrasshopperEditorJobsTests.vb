@@ -14,7 +14,7 @@ Imports M = Tests.GrasshopperEditorMenuTests
 Public Class GrasshopperEditorJobsTests
 
   ''' <summary>Lets the window run until the condition holds (at most three seconds).</summary>
-  Private Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
+  Friend Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
     Dim until As DateTime = DateTime.Now.AddSeconds(3)
     While DateTime.Now < until AndAlso Not condition()
       Application.DoEvents()

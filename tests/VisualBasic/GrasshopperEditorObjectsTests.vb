@@ -6,6 +6,7 @@ Imports Grasshopper.Kernel
 Imports Grasshopper.Kernel.Parameters
 Imports Grasshopper.Kernel.Special
 Imports M = Tests.GrasshopperEditorMenuTests
+Imports J = Tests.GrasshopperEditorJobsTests
 
 ''' <summary>
 ''' The editor's jobs on the objects of a document (part 005), in the editor the host command
@@ -87,5 +88,40 @@ Public Class GrasshopperEditorObjectsTests
     ' Back on the outer document, as picked from the open documents.
     M.Canvas.Document = doc
     Assert.Equal("8", Sum(doc))
+  End Sub
+
+  <Fact>
+  Public Sub CreateUserObjectWritesTheFileThatTheRibbonThenPlaces()
+    Dim ed As GH_DocumentEditor = M.Editor()
+    Dim add As IGH_Component = NewSum(ed)
+    Dim doc As GH_Document = M.Canvas.Document
+    M.SelectOnly(doc, add)
+    Dim name As String = "Sum " & Guid.NewGuid().ToString("N").Substring(0, 8)
+    M.WhenShown("User Object Properties",
+      Sub(dlg)
+        M.ControlOf(Of TextBox)(dlg, Function(t) t.Name = "txtName").Text = name
+        M.ControlOf(Of ComboBox)(dlg, Function(c) c.Name = "cmbCategory").Text = "User"
+        M.ControlOf(Of Button)(dlg, Function(b) b.Name = "btnOK").PerformClick()
+      End Sub)
+    M.Click(ed, "mnuCreateUserObject")
+    Dim file As String = Path.Combine(Grasshopper.Folders.DefaultUserObjectFolder, name & ".ghuser")
+    Try
+      Assert.True(System.IO.File.Exists(file), file)
+      ' The user object folder is watched: the new object shows on the ribbon's User tab.
+      Dim ribbon As Grasshopper.GUI.Ribbon.GH_Ribbon = ed.Controls.OfType(Of Grasshopper.GUI.Ribbon.GH_Ribbon)().Single()
+      Dim item As Func(Of Grasshopper.GUI.Ribbon.GH_RibbonItem) =
+        Function() ribbon.Tabs.Where(Function(t) t.NameFull = "User").SelectMany(Function(t) t.Panels).SelectMany(Function(p) p.AllItems).FirstOrDefault(Function(i) i.Proxy.Desc.Name = name)
+      Assert.True(J.WaitFor(Function() item() IsNot Nothing))
+      ribbon.ActiveTabName = "User"
+      ribbon.LayoutRibbon()
+      Dim box As Rectangle = item().ContentRegion
+      Dim args As New MouseEventArgs(MouseButtons.Left, 1, box.X + box.Width \ 2, box.Y + box.Height \ 2, 0)
+      GetType(Control).GetMethod("OnMouseClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(ribbon, {args})
+      M.ClickCanvas(M.Canvas, New PointF(200, 300))
+      Dim placed As IGH_Component = doc.Objects.OfType(Of IGH_Component)().Single(Function(c) c.Name = name)
+      Assert.Equal(add.ComponentGuid, placed.ComponentGuid)
+    Finally
+      System.IO.File.Delete(file)
+    End Try
   End Sub
 End Class

@@ -147,16 +147,7 @@ Namespace Grasshopper.GUI
         MessageBox.Show(Me, "Select a single object to create a User Object from.", "User Object", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Return
       End If
-      Dim uo As New GH_UserObject()
-      uo.SetDataFromObject(selected(0))
-      Dim dlg As New GH_UserObjectProperties
-      dlg.ObjectIcon = selected(0).Icon_24x24
-      If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
-      uo.Description = dlg.InstanceDescription
-      uo.Exposure = dlg.Exposure
-      uo.Icon = dlg.ObjectIcon
-      uo.CreateDefaultPath(True)
-      uo.SaveToFile()
+      GH_ComponentServer.NewUserObject(selected(0))
     End Sub
     Private Sub mnuExportQuick_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuExportQuick.Click
       If Not Canvas.IsDocument Then Return
