@@ -1,7 +1,8 @@
 // Stand-in for the CAD host program: it loads every plug-in assembly in its folder, creates the
 // plug-in classes, registers their commands, and runs each command name typed on standard input
 // or given as arguments ('-Name' runs the scripted form), with a Windows Forms message loop for
-// the windows the commands open. 'Exit' ends it.
+// the windows the commands open. 'Exit' ends it: the host closes and each loaded plug-in shuts down
+// (its settings are then written, to be read at the next start).
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -47,7 +48,7 @@ namespace Host
           if (!registry.RunLine(line)) break;
           Idle();
         }
-        Rhino.RhinoApp.RaiseClosing();
+        Exit();
         return 0;
       }
 
@@ -70,8 +71,19 @@ namespace Host
       };
       timer.Start();
       Application.Run();
-      Rhino.RhinoApp.RaiseClosing();
+      Exit();
       return 0;
+    }
+
+    /// <summary>What the host does when it exits: it tells that it closes, then shuts each loaded plug-in down.</summary>
+    public static void Exit()
+    {
+      Rhino.RhinoApp.RaiseClosing();
+      foreach (var plugin in Rhino.PlugIns.PlugIn.Loaded.ToList())
+      {
+        try { plugin.Shutdown(); }
+        catch (Exception ex) { Console.WriteLine("Plug-in {0} failed to shut down: {1}", plugin.Name, ex.Message); }
+      }
     }
 
     /// <summary>Tells the plug-ins that the host has nothing to do.</summary>

@@ -1,4 +1,6 @@
 using System;
+using System.Diagnostics;
+using System.IO;
 using System.Linq;
 using Rhino.DocObjects;
 using Rhino.Geometry;
@@ -58,6 +60,40 @@ namespace Tests
         Assert.Contains("Fillet failed at the current radius.", s.Text);
         Assert.Equal(before, s.Doc.Objects.Select(o => o.Id).ToList());
       }
+    }
+
+    /// <summary>Starts the host (with the plug-ins beside it) with its own data folder, types the lines, and gives what it printed.</summary>
+    static string RunHost(string data, params string[] lines)
+    {
+      var info = new ProcessStartInfo("mono", "\"" + typeof(Host.CommandRegistry).Assembly.Location + "\"")
+      {
+        UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true
+      };
+      info.EnvironmentVariables["HOME"] = data;
+      info.EnvironmentVariables["XDG_CONFIG_HOME"] = data;
+      info.EnvironmentVariables.Remove("DISPLAY");
+      using (var p = Process.Start(info))
+      {
+        foreach (var line in lines) p.StandardInput.WriteLine(line);
+        p.StandardInput.Close();
+        var output = p.StandardOutput.ReadToEnd();
+        p.WaitForExit();
+        return output;
+      }
+    }
+
+    [Fact]
+    public void FilletSrfRadiusLastsWhenTheHostExitsAndStartsAgain()
+    {
+      var data = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "host_data_" + Guid.NewGuid().ToString("N"))).FullName;
+      try
+      {
+        // The radius typed at the first prompt; the pick is left with Enter, then the host exits.
+        Assert.Contains("Radius=2.5", RunHost(data, "-FilletSrf 2.5 \"\"", "Exit"));
+        var next = RunHost(data, "-FilletSrf \"\"", "Exit");
+        Assert.Contains("Select first surface to fillet ( Radius=2.5 ", next);
+      }
+      finally { Directory.Delete(data, true); }
     }
 
     [Fact]

@@ -9,8 +9,8 @@ Imports M = Tests.GrasshopperEditorMenuTests
 Imports J = Tests.GrasshopperEditorJobsTests
 
 ''' <summary>
-''' The editor's jobs on the objects of a document (part 005), in the editor the host command
-''' opens: clusters, user objects, the colour swatch.
+''' More of the editor's jobs (part 005), in the editor the host command opens: clusters, user
+''' objects, preferences that last, the colour swatch.
 ''' </summary>
 Public Class GrasshopperEditorObjectsTests
 
@@ -122,6 +122,34 @@ Public Class GrasshopperEditorObjectsTests
       Assert.Equal(add.ComponentGuid, placed.ComponentGuid)
     Finally
       System.IO.File.Delete(file)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub AuthorTypedInPreferencesIsSavedWhenTheHostExits()
+    Dim ed As GH_DocumentEditor = M.Editor()
+    M.Click(ed, "mnuPreferences")
+    Dim preferences As GH_SettingsGUI = Application.OpenForms.OfType(Of GH_SettingsGUI)().Single()
+    Assert.True(preferences.ShowPage("Authors"))
+    Application.DoEvents()
+    Dim name As String = "Author " & Guid.NewGuid().ToString("N")
+    M.ControlOf(Of TextBox)(preferences, Function(t) t.Name = "NameBox").Text = name
+    M.ControlOf(Of Button)(preferences, Function(b) b.Text = "Close").PerformClick()
+    Application.DoEvents()
+    Assert.DoesNotContain(preferences, Application.OpenForms.Cast(Of Form)())
+
+    Dim folder As String = Path.Combine(Path.GetTempPath(), "gh_settings_" & Guid.NewGuid().ToString("N"))
+    Dim oldFolder As String = GH_SettingsServer.SettingsFolder
+    GH_SettingsServer.SettingsFolder = folder
+    Try
+      ' The host exits: each plug-in shuts down (unsaved documents are offered once more).
+      M.WhenShown("Grasshopper multi-save", Sub(dlg) M.ControlOf(Of Button)(dlg, Function(b) b.Name = "CloseButton").PerformClick())
+      Host.Program.Exit()
+      ' At the next start the settings are read from their file.
+      Assert.Equal(name, New GH_SettingsServer("grasshopper_kernel").GetValue("Author:Name", String.Empty))
+    Finally
+      GH_SettingsServer.SettingsFolder = oldFolder
+      If Directory.Exists(folder) Then Directory.Delete(folder, True)
     End Try
   End Sub
 End Class

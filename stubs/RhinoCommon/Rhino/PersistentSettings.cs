@@ -1,4 +1,5 @@
-// Stand-in for the host's plug-in and command settings: kept in memory for the session.
+// Stand-in for the host's plug-in and command settings: kept in memory; a loaded plug-in's are read
+// from its settings file and written back when the host exits (PlugIns.PlugInSettingsFile).
 using System;
 using System.Collections.Generic;
 using System.Globalization;

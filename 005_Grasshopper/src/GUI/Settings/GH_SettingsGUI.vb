@@ -40,7 +40,9 @@ Namespace Grasshopper.GUI
       right.Controls.Add(m_page)
       right.Controls.Add(m_title)
 
-      Dim close As New Button With {.Text = "Close", .DialogResult = DialogResult.OK, .Anchor = AnchorStyles.Right Or AnchorStyles.Bottom}
+      ' The window is shown modeless: its Close button closes it itself.
+      Dim close As New Button With {.Text = "Close", .Anchor = AnchorStyles.Right Or AnchorStyles.Bottom}
+      AddHandler close.Click, Sub() Me.Close()
       Dim bottom As New Panel With {.Dock = DockStyle.Bottom, .Height = 36}
       close.Location = New Point(bottom.Width - close.Width - 8, 6)
       bottom.Controls.Add(close)

@@ -28,7 +28,7 @@ namespace Rhino.PlugIns
     public Rhino.Commands.Command[] GetCommands() { return m_commands.ToArray(); }
 
     PersistentSettings m_settings;
-    /// <summary>The plug-in's settings, kept for the session.</summary>
+    /// <summary>The plug-in's settings: read from its settings file when the host loads it, written back when the host exits.</summary>
     public PersistentSettings Settings => m_settings ?? (m_settings = new PersistentSettings());
 
     public virtual PlugInLoadTime LoadTime => PlugInLoadTime.WhenNeeded;
@@ -236,9 +236,15 @@ namespace Rhino.PlugIns
     internal LoadReturnCode Load(ref string errorMessage)
     {
       s_loaded.Add(this);
+      PlugInSettingsFile.Read(this, Settings);
       return OnLoad(ref errorMessage);
     }
 
-    internal void Shutdown() { OnShutdown(); }
+    /// <summary>Called by the host when it exits: the plug-in's shutdown, then its settings are written (unless being reset).</summary>
+    internal void Shutdown()
+    {
+      OnShutdown();
+      if (m_settings != null && !m_settings.ResettingDontWrite) PlugInSettingsFile.Write(this, m_settings);
+    }
   }
 }
