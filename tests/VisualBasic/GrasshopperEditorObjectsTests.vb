@@ -152,4 +152,48 @@ Public Class GrasshopperEditorObjectsTests
       If Directory.Exists(folder) Then Directory.Delete(folder, True)
     End Try
   End Sub
+
+  <Fact>
+  Public Sub ColourSwatchMenuPicksItsColourWhichItGivesAndKeeps()
+    Dim ed As GH_DocumentEditor = M.Editor()
+    M.Click(ed, "mnuNewDocument")
+    Dim doc As GH_Document = M.Canvas.Document
+    Dim swatch As New GH_ColourSwatch()
+    swatch.CreateAttributes()
+    swatch.Attributes.Pivot = New PointF(100, 100)
+    doc.AddObject(swatch, False)
+    doc.Enabled = True
+    doc.NewSolution(False)
+    Dim output As Func(Of GH_ColourSwatch, Integer) = Function(s) DirectCast(s.VolatileData.AllData(True).Single(), Grasshopper.Kernel.Types.GH_Colour).Value.ToArgb()
+    Assert.Equal(Color.White.ToArgb(), output(swatch))
+
+    ' The menu a right click shows; a click in the picker's colour slice picks a colour.
+    Using menu As New ContextMenuStrip()
+      swatch.AppendMenuItems(menu)
+      menu.Show(M.Canvas, New Point(10, 10))
+      Application.DoEvents()
+      Dim picker As GH_ColourPicker = menu.Items.OfType(Of ToolStripControlHost)().Select(Function(h) h.Control).OfType(Of GH_ColourPicker)().Single()
+      picker.Refresh()
+      Dim slice As Rectangle = picker.SliceRectangle
+      Dim args As New MouseEventArgs(MouseButtons.Left, 1, slice.X + slice.Width \ 4, slice.Y + slice.Height \ 4, 0)
+      Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+      GetType(Control).GetMethod("OnMouseDown", flags).Invoke(picker, {args})
+      GetType(Control).GetMethod("OnMouseUp", flags).Invoke(picker, {args})
+      menu.Close()
+      Assert.NotEqual(Color.White.ToArgb(), picker.Colour.ToArgb())
+      Assert.Equal(picker.Colour.ToArgb(), output(swatch))
+    End Using
+
+    Dim file As String = Path.Combine(Path.GetTempPath(), "swatch_" & Guid.NewGuid().ToString("N") & ".gh")
+    Try
+      Assert.True(New GH_DocumentIO(doc).Save(file))
+      Dim io As New GH_DocumentIO()
+      Assert.True(io.Open(file))
+      io.Document.Enabled = True
+      io.Document.NewSolution(False)
+      Assert.Equal(output(swatch), output(io.Document.Objects.OfType(Of GH_ColourSwatch)().Single()))
+    Finally
+      System.IO.File.Delete(file)
+    End Try
+  End Sub
 End Class

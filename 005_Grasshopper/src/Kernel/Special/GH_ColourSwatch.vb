@@ -46,6 +46,18 @@ Namespace Grasshopper.Kernel.Special
       End Set
     End Property
 
+    ''' <summary>
+    ''' The menu offers the colour picker; the picked colour is the swatch's colour and output.
+    ''' </summary>
+    Public Overrides Sub AppendAdditionalMenuItems(menu As System.Windows.Forms.ToolStripDropDown)
+      Menu_AppendItem(menu, "Colour")
+      Menu_AppendColourPicker(menu, m_colour, AddressOf MenuColourChanged)
+    End Sub
+    Private Sub MenuColourChanged(sender As GUI.GH_ColourPicker, e As GUI.Base.GH_ColourPickerEventArgs)
+      m_colour = e.Colour
+      ExpireSolution(True)
+    End Sub
+
     Protected Overrides Sub CollectVolatileData_Custom()
       m_data.Clear()
       m_data.Append(New GH_Colour(m_colour), New GH_Path(0))
