@@ -232,7 +232,6 @@ Public Class GrasshopperEditorMenuTests
     Click(ed, "mnuDataViewer")
     Dim viewer As GH_ParamViewerForm = Application.OpenForms.OfType(Of GH_ParamViewerForm)().Last()
     Try
-      viewer.AutoUpdateOnPick = True
       ' A click on the second number picks it.
       Dim at As PointF = Canvas.Viewport.ProjectPoint(p(1).Attributes.Bounds.Location + New SizeF(5, 5))
       ClickCanvas(Canvas, at)

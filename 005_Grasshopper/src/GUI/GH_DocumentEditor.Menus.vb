@@ -614,7 +614,8 @@ Namespace Grasshopper.GUI
       CentralSettings.TooltipVisible = Not CentralSettings.TooltipVisible
     End Sub
     Private Sub mnuDataViewer_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuDataViewer.Click
-      Dim viewer As New GH_ParamViewerForm()
+      ' The viewer opened from the menu loads the parameter picked on the canvas.
+      Dim viewer As New GH_ParamViewerForm With {.AutoUpdateOnPick = True}
       viewer.Canvas = Canvas
       viewer.Show(Me)
     End Sub
