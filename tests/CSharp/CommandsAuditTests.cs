@@ -59,13 +59,8 @@ namespace Tests
       {
         var path = SaveModel(s, out var line, out var circle);
         Audit.MainInterface window = null;
-        EventHandler<ShowingEventArgs> answer = (sender, e) =>
-        {
-          // The progress dialog closes itself when the audit has read the file.
-          if (e.Widget is Audit.AuditProgressForm progress)
-            for (int i = 0; i < 600 && progress.Visible; i++) System.Threading.Thread.Sleep(50);
-          if (e.Widget is Audit.MainInterface main) window = main;
-        };
+        // The progress dialog closes itself when the audit has read the file; then the window shows.
+        EventHandler<ShowingEventArgs> answer = (sender, e) => { if (e.Widget is Audit.MainInterface main) window = main; };
         HeadlessPlatform.Showing += answer;
         try { s.Run("Audit3dmFile \"" + path + "\""); }
         finally { HeadlessPlatform.Showing -= answer; File.Delete(path); }
@@ -112,6 +107,40 @@ namespace Tests
           Assert.Single(target.Views.GetPageViews());
         }
         finally { File.Delete(path); }
+      }
+    }
+
+    [Fact]
+    public void LayoutsPanelImportButtonRunsTheHostMacroThatImportsTheFilesLayouts()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Doc.Views.AddPageView("Plan", 420, 297);
+        var path = Path.Combine(Path.GetTempPath(), "layout-" + Guid.NewGuid().ToString("N") + ".3dm");
+        EventHandler<Eto.Headless.ShowingEventArgs> answer = (o, e) =>
+        {
+          if (e.Widget is OpenFileDialog) { e.Handler.Set("FileName", path); e.Result = DialogResult.Ok; }
+        };
+        Eto.Headless.HeadlessPlatform.Showing += answer;
+        try
+        {
+          s.Run("-ExportLayout Plan \"" + path + "\"");
+          var target = new Rhino.RhinoDoc();
+          Rhino.RhinoDoc.ActiveDoc = target;
+          var panel = (Container)Rhino.UI.Panels.GetPanel(global::Commands.Commands.Layouts.LayoutsPanel.PanelId, target.RuntimeSerialNumber);
+          var import = panel.Children.OfType<Rhino.UI.Controls.ImageToolTipButton>().Single(b => b.ToolTip == "Import...");
+          // The button runs "! _NoEcho _ImportLayout", whose dialog asks for the file.
+          typeof(Control).GetMethod("OnMouseUp", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)
+            .Invoke(import, new object[] { new MouseEventArgs(MouseButtons.Primary, Keys.None, Eto.Drawing.PointF.Empty) });
+
+          Assert.Contains("Command ImportLayout: Success", s.Text);
+          Assert.Equal("Plan", target.Views.GetPageViews().Single().PageName);
+        }
+        finally
+        {
+          Eto.Headless.HeadlessPlatform.Showing -= answer;
+          File.Delete(path);
+        }
       }
     }
 

@@ -67,6 +67,34 @@ namespace Tests
     }
 
     [Fact]
+    public void MassPropWeightedSumTakesThePickedPlanarSurfaces()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // Planar surfaces are one-face breps in the document.
+        var a = s.Doc.Objects.AddBrep(Brep.CreateFromCornerPoints(new Point3d(0, 0, 0), new Point3d(4, 0, 0), new Point3d(4, 4, 0), new Point3d(0, 4, 0), 0.001));
+        var b = s.Doc.Objects.AddBrep(Brep.CreateFromCornerPoints(new Point3d(10, 0, 0), new Point3d(20, 0, 0), new Point3d(20, 10, 0), new Point3d(10, 10, 0), 0.001));
+        s.Run("TestMassPropWeightedSum " + a + " " + b);
+        Assert.Contains("Command TestMassPropWeightedSum: Success", s.Text);
+      }
+    }
+
+    [Fact]
+    public void CenterObjectsCentresACurveOnItsOwnExtent()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // A cubic arch: its control points reach y = 6, the curve itself y = 4.5.
+        var arch = s.Doc.Objects.AddCurve(Curve.CreateControlPointCurve(new[] { new Point3d(0, 0, 0), new Point3d(2, 6, 0), new Point3d(4, 6, 0), new Point3d(6, 0, 0) }, 3));
+        s.Run("TestCenterObjects " + arch + " \"\" \"\"");
+        Assert.Contains("Command TestCenterObjects: Success", s.Text);
+        var curve = ((Rhino.DocObjects.CurveObject)s.Doc.Objects.FindId(arch)).CurveGeometry;
+        Assert.True(curve.PointAtStart.DistanceTo(new Point3d(-3, -2.25, 0)) < 1e-9, curve.PointAtStart.ToString());
+        Assert.True(curve.PointAt(curve.Domain.Mid).DistanceTo(new Point3d(0, 2.25, 0)) < 1e-9, curve.PointAt(curve.Domain.Mid).ToString());
+      }
+    }
+
+    [Fact]
     public void DragStrengthTestCommandRuns()
     {
       using (var s = new CommandsTests.Session())

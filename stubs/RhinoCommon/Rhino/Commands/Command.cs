@@ -70,6 +70,8 @@ namespace Rhino.Commands
         {
           foreach (var picked in Rhino.Input.Custom.GetObject.PostSelected) (picked.Document?.Objects.FindId(picked.Id) ?? picked).Select(false);
           Rhino.Input.Custom.GetObject.PostSelected.Clear();
+          // Attribute edits the command left uncommitted are dropped.
+          if (doc != null) foreach (var obj in doc.Objects) obj.m_edited_attributes = null;
         }
         EndCommand?.Invoke(this, new CommandEventArgs(this, doc, rc));
       }
@@ -88,6 +90,8 @@ namespace Rhino.Commands
     protected virtual string CommandContextHelpUrl => null;
     /// <summary>Rebuilds a result from its history record; commands that record history override it.</summary>
     protected virtual bool ReplayHistory(DocObjects.ReplayHistoryData replayData) { return false; }
+    /// <summary>Called by the host when an input of the command's history record changed.</summary>
+    internal bool Replay(DocObjects.ReplayHistoryData replayData) { return ReplayHistory(replayData); }
     /// <summary>Shows the help page of the command with the id.</summary>
     public static void DisplayHelp(Guid commandId) { UI.RhinoHelp.Show("command:" + commandId.ToString("D")); }
   }
