@@ -43,6 +43,8 @@ Namespace Grasshopper.GUI.Canvas
           AddHandler value.ObjectsDeleted, AddressOf RelayObjectsDeleted
           AddHandler value.SettingsChanged, AddressOf RelaySettingsChanged
           AddHandler value.ModifiedChanged, AddressOf RelayModifiedChanged
+          ' Clusters edited inside since this document was last shown take up the changes.
+          value.UpdateAllSubsidiaries()
         End If
         RaiseEvent DocumentChanged(Me, New GH_CanvasDocumentChangedEventArgs(old, value))
         Regen()

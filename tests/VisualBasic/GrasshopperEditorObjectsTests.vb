@@ -1,0 +1,199 @@
+Imports System.Drawing
+Imports System.IO
+Imports System.Windows.Forms
+Imports Grasshopper.GUI
+Imports Grasshopper.Kernel
+Imports Grasshopper.Kernel.Parameters
+Imports Grasshopper.Kernel.Special
+Imports M = Tests.GrasshopperEditorMenuTests
+Imports J = Tests.GrasshopperEditorJobsTests
+
+''' <summary>
+''' More of the editor's jobs (part 005), in the editor the host command opens: clusters, user
+''' objects, preferences that last, the colour swatch.
+''' </summary>
+Public Class GrasshopperEditorObjectsTests
+
+  ''' <summary>A new document holding sliders a = 2.5 and b = 4 wired into Addition, and its sum in a number param.</summary>
+  Private Shared Function NewSum(ByVal ed As GH_DocumentEditor) As IGH_Component
+    M.Click(ed, "mnuNewDocument")
+    Dim doc As GH_Document = M.Canvas.Document
+    Dim add As IGH_Component = DirectCast(Grasshopper.Instances.ComponentServer.EmitObject(New Guid("{D18DB32B-7099-4eea-85C4-8BA675EE8EC3}")), IGH_Component)
+    add.Attributes.Pivot = New PointF(300, 130)
+    doc.AddObject(add, False)
+    For i As Integer = 0 To 1
+      Dim slider As New GH_NumberSlider() With {.NickName = "ab"(i)}
+      slider.CreateAttributes()
+      slider.Attributes.Pivot = New PointF(50, 100 + 60 * i)
+      slider.Slider.Maximum = 10D
+      slider.Slider.DecimalPlaces = 1
+      slider.SetSliderValue(If(i = 0, 2.5D, 4D))
+      doc.AddObject(slider, False)
+      add.Params.Input(i).AddSource(slider)
+    Next
+    Dim sum As New Param_Number() With {.NickName = "sum"}
+    sum.CreateAttributes()
+    sum.Attributes.Pivot = New PointF(450, 130)
+    doc.AddObject(sum, False)
+    sum.AddSource(add.Params.Output(0))
+    doc.Enabled = True
+    doc.NewSolution(False)
+    Return add
+  End Function
+  Private Shared Function Sum(ByVal doc As GH_Document) As String
+    Dim param As IGH_Param = doc.Objects.OfType(Of Param_Number)().Single(Function(p) p.NickName = "sum")
+    Return String.Join(",", param.VolatileData.AllData(True).Select(Function(g) g.ToString()))
+  End Function
+
+  <Fact>
+  Public Sub ClusterKeepsTheWiresAcrossItsEdgeAndOpensItsInsideOnDoubleClick()
+    Dim ed As GH_DocumentEditor = M.Editor()
+    Dim add As IGH_Component = NewSum(ed)
+    Dim doc As GH_Document = M.Canvas.Document
+    Assert.Equal("6.5", Sum(doc))
+    M.SelectOnly(doc, add)
+    M.Click(ed, "mnuClusterSelection")
+    Dim cluster As GH_Cluster = doc.Objects.OfType(Of GH_Cluster)().Single()
+    Assert.Equal({"a", "b"}, cluster.Params.Input.Select(Function(p) p.Sources.Single().NickName).ToArray())
+    Assert.Same(cluster.Params.Output.Single(), doc.Objects.OfType(Of Param_Number)().Single().Sources.Single())
+    Assert.Equal("6.5", Sum(doc))
+
+    Dim file As String = Path.Combine(Path.GetTempPath(), "cluster_" & Guid.NewGuid().ToString("N") & ".gh")
+    Try
+      Assert.True(New GH_DocumentIO(doc).Save(file))
+      Dim io As New GH_DocumentIO()
+      Assert.True(io.Open(file))
+      io.Document.Enabled = True
+      io.Document.NewSolution(False)
+      Assert.Equal("6.5", Sum(io.Document))
+    Finally
+      System.IO.File.Delete(file)
+    End Try
+
+    ' A double click opens the inside; an edit there (both inputs of Addition fed by b) reaches
+    ' the cluster once the inside is closed.
+    cluster.Attributes.ExpireLayout()
+    cluster.Attributes.PerformLayout()
+    Dim box As RectangleF = cluster.Attributes.Bounds
+    Dim at As PointF = M.Canvas.Viewport.ProjectPoint(New PointF(box.X + 0.5F * box.Width, box.Y + 0.5F * box.Height))
+    Dim args As New MouseEventArgs(MouseButtons.Left, 2, CInt(at.X), CInt(at.Y), 0)
+    GetType(Control).GetMethod("OnMouseDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(M.Canvas, {args})
+    Assert.Same(cluster.InternalDocument, M.Canvas.Document)
+    Dim inner As IGH_Component = M.Canvas.Document.Objects.OfType(Of IGH_Component)().Single()
+    inner.Params.Input(0).RemoveAllSources()
+    inner.Params.Input(0).AddSource(inner.Params.Input(1).Sources.Single())
+    M.Canvas.Document.Modified()
+    M.WhenShown("Close document", Sub(box2) M.ControlOf(Of Button)(box2, Function(b) b.Text.Replace("&", "") = "No").PerformClick())
+    M.Click(ed, "mnuClose")
+    ' Back on the outer document, as picked from the open documents.
+    M.Canvas.Document = doc
+    Assert.Equal("8", Sum(doc))
+  End Sub
+
+  <Fact>
+  Public Sub CreateUserObjectWritesTheFileThatTheRibbonThenPlaces()
+    Dim ed As GH_DocumentEditor = M.Editor()
+    Dim add As IGH_Component = NewSum(ed)
+    Dim doc As GH_Document = M.Canvas.Document
+    M.SelectOnly(doc, add)
+    Dim name As String = "Sum " & Guid.NewGuid().ToString("N").Substring(0, 8)
+    M.WhenShown("User Object Properties",
+      Sub(dlg)
+        M.ControlOf(Of TextBox)(dlg, Function(t) t.Name = "txtName").Text = name
+        M.ControlOf(Of ComboBox)(dlg, Function(c) c.Name = "cmbCategory").Text = "User"
+        M.ControlOf(Of Button)(dlg, Function(b) b.Name = "btnOK").PerformClick()
+      End Sub)
+    M.Click(ed, "mnuCreateUserObject")
+    Dim file As String = Path.Combine(Grasshopper.Folders.DefaultUserObjectFolder, name & ".ghuser")
+    Try
+      Assert.True(System.IO.File.Exists(file), file)
+      ' The user object folder is watched: the new object shows on the ribbon's User tab.
+      Dim ribbon As Grasshopper.GUI.Ribbon.GH_Ribbon = ed.Controls.OfType(Of Grasshopper.GUI.Ribbon.GH_Ribbon)().Single()
+      Dim item As Func(Of Grasshopper.GUI.Ribbon.GH_RibbonItem) =
+        Function() ribbon.Tabs.Where(Function(t) t.NameFull = "User").SelectMany(Function(t) t.Panels).SelectMany(Function(p) p.AllItems).FirstOrDefault(Function(i) i.Proxy.Desc.Name = name)
+      Assert.True(J.WaitFor(Function() item() IsNot Nothing))
+      ribbon.ActiveTabName = "User"
+      ribbon.LayoutRibbon()
+      Dim box As Rectangle = item().ContentRegion
+      Dim args As New MouseEventArgs(MouseButtons.Left, 1, box.X + box.Width \ 2, box.Y + box.Height \ 2, 0)
+      GetType(Control).GetMethod("OnMouseClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(ribbon, {args})
+      M.ClickCanvas(M.Canvas, New PointF(200, 300))
+      Dim placed As IGH_Component = doc.Objects.OfType(Of IGH_Component)().Single(Function(c) c.Name = name)
+      Assert.Equal(add.ComponentGuid, placed.ComponentGuid)
+    Finally
+      System.IO.File.Delete(file)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub AuthorTypedInPreferencesIsSavedWhenTheHostExits()
+    Dim ed As GH_DocumentEditor = M.Editor()
+    M.Click(ed, "mnuPreferences")
+    Dim preferences As GH_SettingsGUI = Application.OpenForms.OfType(Of GH_SettingsGUI)().Single()
+    Assert.True(preferences.ShowPage("Authors"))
+    Application.DoEvents()
+    Dim name As String = "Author " & Guid.NewGuid().ToString("N")
+    M.ControlOf(Of TextBox)(preferences, Function(t) t.Name = "NameBox").Text = name
+    M.ControlOf(Of Button)(preferences, Function(b) b.Text = "Close").PerformClick()
+    Application.DoEvents()
+    Assert.DoesNotContain(preferences, Application.OpenForms.Cast(Of Form)())
+
+    Dim folder As String = Path.Combine(Path.GetTempPath(), "gh_settings_" & Guid.NewGuid().ToString("N"))
+    Dim oldFolder As String = GH_SettingsServer.SettingsFolder
+    GH_SettingsServer.SettingsFolder = folder
+    Try
+      ' The host exits: each plug-in shuts down (unsaved documents are offered once more).
+      M.WhenShown("Grasshopper multi-save", Sub(dlg) M.ControlOf(Of Button)(dlg, Function(b) b.Name = "CloseButton").PerformClick())
+      Host.Program.Exit()
+      ' At the next start the settings are read from their file.
+      Assert.Equal(name, New GH_SettingsServer("grasshopper_kernel").GetValue("Author:Name", String.Empty))
+    Finally
+      GH_SettingsServer.SettingsFolder = oldFolder
+      If Directory.Exists(folder) Then Directory.Delete(folder, True)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub ColourSwatchMenuPicksItsColourWhichItGivesAndKeeps()
+    Dim ed As GH_DocumentEditor = M.Editor()
+    M.Click(ed, "mnuNewDocument")
+    Dim doc As GH_Document = M.Canvas.Document
+    Dim swatch As New GH_ColourSwatch()
+    swatch.CreateAttributes()
+    swatch.Attributes.Pivot = New PointF(100, 100)
+    doc.AddObject(swatch, False)
+    doc.Enabled = True
+    doc.NewSolution(False)
+    Dim output As Func(Of GH_ColourSwatch, Integer) = Function(s) DirectCast(s.VolatileData.AllData(True).Single(), Grasshopper.Kernel.Types.GH_Colour).Value.ToArgb()
+    Assert.Equal(Color.White.ToArgb(), output(swatch))
+
+    ' The menu a right click shows; a click in the picker's colour slice picks a colour.
+    Using menu As New ContextMenuStrip()
+      swatch.AppendMenuItems(menu)
+      menu.Show(M.Canvas, New Point(10, 10))
+      Application.DoEvents()
+      Dim picker As GH_ColourPicker = menu.Items.OfType(Of ToolStripControlHost)().Select(Function(h) h.Control).OfType(Of GH_ColourPicker)().Single()
+      picker.Refresh()
+      Dim slice As Rectangle = picker.SliceRectangle
+      Dim args As New MouseEventArgs(MouseButtons.Left, 1, slice.X + slice.Width \ 4, slice.Y + slice.Height \ 4, 0)
+      Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+      GetType(Control).GetMethod("OnMouseDown", flags).Invoke(picker, {args})
+      GetType(Control).GetMethod("OnMouseUp", flags).Invoke(picker, {args})
+      menu.Close()
+      Assert.NotEqual(Color.White.ToArgb(), picker.Colour.ToArgb())
+      Assert.Equal(picker.Colour.ToArgb(), output(swatch))
+    End Using
+
+    Dim file As String = Path.Combine(Path.GetTempPath(), "swatch_" & Guid.NewGuid().ToString("N") & ".gh")
+    Try
+      Assert.True(New GH_DocumentIO(doc).Save(file))
+      Dim io As New GH_DocumentIO()
+      Assert.True(io.Open(file))
+      io.Document.Enabled = True
+      io.Document.NewSolution(False)
+      Assert.Equal(output(swatch), output(io.Document.Objects.OfType(Of GH_ColourSwatch)().Single()))
+    Finally
+      System.IO.File.Delete(file)
+    End Try
+  End Sub
+End Class
