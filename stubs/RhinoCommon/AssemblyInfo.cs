@@ -4,4 +4,5 @@
 [assembly: System.Runtime.CompilerServices.InternalsVisibleTo("ExportPDF")]
 [assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Commands")]
 [assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Rhino.UI")]
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Tests.CSharp")]
 [assembly: System.Reflection.AssemblyVersion("8.0.0.0")]

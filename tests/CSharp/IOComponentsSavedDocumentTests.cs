@@ -222,7 +222,9 @@ namespace Tests
         Assert.True(archive.Deserialize_Binary(System.IO.File.ReadAllBytes(file)));
         Assert.Equal("A", archive.GetRootNode.FindChunk("Data").FindChunk("Tree", 0).GetString("Name"));
 
-        // The signal lets the stream through in the solution it schedules.
+        // The signal lets the stream through in the solution it schedules, which runs on the
+        // user-interface thread: this test's thread stands for it, as the host's main thread does.
+        Rhino.RhinoApp.UseCurrentThreadAsUiThread();
         var passed = Opened(opened, signal);
         for (int i = 0; i < 500 && Values(passed, 1).Count == 0; i++) { System.Threading.Thread.Sleep(20); Rhino.RhinoApp.Wait(); }
         Assert.Equal(new object[] { 7.0 }, Values(passed, 1).ToArray());
