@@ -110,7 +110,7 @@ namespace Rhino.Runtime.Code.Environments
   /// Packages it lacks are fetched from the sources of its environs: the local folders set as
   /// search paths first, then the online repository when the machine is online.
   /// </summary>
-  public class NuGetEnviron : Environ<NuGetPackage, NuGetEnvironConnection>
+  public class NuGetEnviron : FolderEnviron<NuGetPackage, NuGetEnvironConnection>
   {
     /// <summary>
     /// The framework a set of packages asks for: none when every package has libraries for the
@@ -137,25 +137,12 @@ namespace Rhino.Runtime.Code.Environments
 
     readonly NuGetEnvirons m_environs;
 
-    public NuGetEnviron(NuGetEnvirons environs, string id, string location)
+    public NuGetEnviron(NuGetEnvirons environs, string id, string location) : base(id, location)
     {
       m_environs = environs;
-      Id = id;
-      Location = location;
-      Directory.CreateDirectory(Location);
     }
 
-    public override string Id { get; }
-    public override string Location { get; }
-
-    public override event EnvironEventHandler<PackagesEventArgs> PackagesAdded;
-    public override event EnvironEventHandler<PackagesEventArgs> PackagesRemoved;
-
-    public override PackageSiteState SiteState { get; } = PackageSiteState.Valid;
-
     #region Query
-
-    public override bool Contains(PackageSpec pkgSpec) => QueryPackage(pkgSpec) is not null;
 
     public override NuGetPackage QueryPackage(PackageSpec pkgSpec)
     {
@@ -184,58 +171,11 @@ namespace Rhino.Runtime.Code.Environments
 
     #region Add and remove
 
-    public override IEnumerable<NuGetPackage> AddPackages(IEnumerable<PackageSpec> pkgSpecs)
-      => AddPackages(pkgSpecs, null);
+    protected override NuGetPackage Install(PackageSpec spec, List<NuGetPackage> added)
+      => TaskExtensions.RunSync(() => InstallAsync(spec, added))
+         ?? throw new EnvironException($"Package {spec} was not found in the package sources");
 
-    /// <summary>
-    /// Installs each package that is not here yet, with its dependencies, and returns the
-    /// packages that stand for the specs.
-    /// </summary>
-    public override IEnumerable<NuGetPackage> AddPackages(IEnumerable<PackageSpec> pkgSpecs, IProgress<ProgressReport> progress)
-    {
-      var specs = pkgSpecs.ToArray();
-      var result = new List<NuGetPackage>();
-      var added = new List<NuGetPackage>();
-      for (int i = 0; i < specs.Length; i++)
-      {
-        var spec = specs[i];
-        progress?.Report(new ProgressReport((float)i / specs.Length, $"Installing {spec}"));
-        var package = QueryPackage(spec);
-        if (package is null)
-        {
-          package = TaskExtensions.RunSync(() => InstallAsync(spec, added));
-          if (package is null)
-            throw new EnvironException($"Package {spec} was not found in the package sources");
-        }
-        result.Add(package);
-      }
-      progress?.Report(new ProgressReport(1f, "Packages installed"));
-
-      if (added.Count > 0)
-        PackagesAdded?.Invoke(this, new PackagesEventArgs(added));
-      return result;
-    }
-
-    public override IEnumerable<NuGetPackage> RemovePackages(IEnumerable<PackageSpec> pkgSpecs)
-      => RemovePackages(pkgSpecs, null);
-
-    public override IEnumerable<NuGetPackage> RemovePackages(IEnumerable<PackageSpec> pkgSpecs, IProgress<ProgressReport> progress)
-    {
-      var removed = new List<NuGetPackage>();
-      foreach (var spec in pkgSpecs)
-      {
-        var package = QueryPackage(spec);
-        if (package is null)
-          continue;
-
-        Directory.Delete(package.Location, true);
-        removed.Add(package);
-      }
-
-      if (removed.Count > 0)
-        PackagesRemoved?.Invoke(this, new PackagesEventArgs(removed));
-      return removed;
-    }
+    protected override void Delete(NuGetPackage package) => Directory.Delete(package.Location, true);
 
     async Task<NuGetPackage> InstallAsync(PackageSpec spec, List<NuGetPackage> added)
     {

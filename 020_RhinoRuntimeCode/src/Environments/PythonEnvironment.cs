@@ -83,7 +83,7 @@ namespace Rhino.Runtime.Code.Environments
   /// The packages of a site-packages folder, each known by its &lt;name&gt;-&lt;version&gt;.dist-info
   /// folder. A package it lacks is installed from the newest matching wheel on the index.
   /// </summary>
-  public class PythonEnviron : Environ<PythonPackage, PythonEnvironConnection>
+  public class PythonEnviron : FolderEnviron<PythonPackage, PythonEnvironConnection>
   {
     /// <summary>
     /// An unreachable index fails the request within this time.
@@ -93,25 +93,12 @@ namespace Rhino.Runtime.Code.Environments
 
     readonly PythonEnvirons m_environs;
 
-    public PythonEnviron(PythonEnvirons environs, string id, string location)
+    public PythonEnviron(PythonEnvirons environs, string id, string location) : base(id, location)
     {
       m_environs = environs;
-      Id = id;
-      Location = location;
-      Directory.CreateDirectory(Location);
     }
 
-    public override string Id { get; }
-    public override string Location { get; }
-
-    public override event EnvironEventHandler<PackagesEventArgs> PackagesAdded;
-    public override event EnvironEventHandler<PackagesEventArgs> PackagesRemoved;
-
-    public override PackageSiteState SiteState { get; } = PackageSiteState.Valid;
-
     #region Query
-
-    public override bool Contains(PackageSpec pkgSpec) => QueryPackage(pkgSpec) is not null;
 
     public override PythonPackage QueryPackage(PackageSpec pkgSpec)
     {
@@ -138,62 +125,24 @@ namespace Rhino.Runtime.Code.Environments
 
     #region Add and remove
 
-    public override IEnumerable<PythonPackage> AddPackages(IEnumerable<PackageSpec> pkgSpecs)
-      => AddPackages(pkgSpecs, null);
-
     /// <summary>
-    /// Installs each package that is not here yet, with its dependencies, and returns the
-    /// packages that stand for the specs.
+    /// Deletes the files the package's RECORD lists, and its dist-info folder.
     /// </summary>
-    public override IEnumerable<PythonPackage> AddPackages(IEnumerable<PackageSpec> pkgSpecs, IProgress<ProgressReport> progress)
+    protected override void Delete(PythonPackage package)
     {
-      var specs = pkgSpecs.ToArray();
-      var result = new List<PythonPackage>();
-      var added = new List<PythonPackage>();
-      for (int i = 0; i < specs.Length; i++)
-      {
-        progress?.Report(new ProgressReport((float)i / specs.Length, $"Installing {specs[i]}"));
-        result.Add(QueryPackage(specs[i]) ?? Install(new PythonPackageSpec(specs[i]), added));
-      }
-      progress?.Report(new ProgressReport(1f, "Packages installed"));
-
-      if (added.Count > 0)
-        PackagesAdded?.Invoke(this, new PackagesEventArgs(added));
-      return result;
-    }
-
-    public override IEnumerable<PythonPackage> RemovePackages(IEnumerable<PackageSpec> pkgSpecs)
-      => RemovePackages(pkgSpecs, null);
-
-    /// <summary>
-    /// Deletes the files each package's RECORD lists, and its dist-info folder.
-    /// </summary>
-    public override IEnumerable<PythonPackage> RemovePackages(IEnumerable<PackageSpec> pkgSpecs, IProgress<ProgressReport> progress)
-    {
-      var removed = new List<PythonPackage>();
-      foreach (var spec in pkgSpecs)
-      {
-        var package = QueryPackage(spec);
-        if (package is null)
-          continue;
-
-        foreach (var file in GetPackageFiles(spec).Where(File.Exists))
-          File.Delete(file);
-        Directory.Delete(InfoFolder(package), true);
-        removed.Add(package);
-      }
-
-      if (removed.Count > 0)
-        PackagesRemoved?.Invoke(this, new PackagesEventArgs(removed));
-      return removed;
+      var folder = InfoFolder(package);
+      foreach (var file in RecordFiles(folder).Where(File.Exists))
+        File.Delete(file);
+      Directory.Delete(folder, true);
     }
 
     /// <summary>
     /// Reads the package's page on the index, unpacks the newest compatible wheel matching the
     /// spec into the folder, then installs its dependencies.
     /// </summary>
-    PythonPackage Install(PythonPackageSpec spec, List<PythonPackage> added)
+    protected override PythonPackage Install(PackageSpec pkgSpec, List<PythonPackage> added)
     {
+      var spec = new PythonPackageSpec(pkgSpec);
       var page = new Uri(new Uri(m_environs.IndexUrl.TrimEnd('/') + "/"), spec.Id.ToLowerInvariant() + "/");
       T Fetch<T>(Func<Task<T>> request)
       {
@@ -235,7 +184,7 @@ namespace Rhino.Runtime.Code.Environments
       added.Add(package);
       foreach (var dependency in GetPackageDependencies(spec))
         if (!Contains(dependency))
-          Install(new PythonPackageSpec(dependency), added);
+          Install(dependency, added);
       return package;
     }
 
@@ -285,8 +234,16 @@ namespace Rhino.Runtime.Code.Environments
     public override IEnumerable<string> GetPackageFiles(PackageSpec pkgSpec)
     {
       var package = QueryPackage(pkgSpec);
-      var record = package is null ? null : Path.Combine(InfoFolder(package), "RECORD");
-      if (record is null || !File.Exists(record))
+      return package is null ? Enumerable.Empty<string>() : RecordFiles(InfoFolder(package));
+    }
+
+    /// <summary>
+    /// The files the RECORD of a dist-info folder lists.
+    /// </summary>
+    IEnumerable<string> RecordFiles(string infoFolder)
+    {
+      var record = Path.Combine(infoFolder, "RECORD");
+      if (!File.Exists(record))
         return Enumerable.Empty<string>();
 
       return File.ReadAllLines(record).Where(l => l.Length > 0)
