@@ -16,7 +16,7 @@ Imports Rhino.Geometry
 Public Class GrasshopperCanvasInteractionTests
 
   ''' <summary>Sends a left-button mouse event to the canvas at a point in canvas units.</summary>
-  Private Shared Sub Mouse(ByVal canvas As GH_Canvas, ByVal handler As String, ByVal at As PointF)
+  Friend Shared Sub Mouse(ByVal canvas As GH_Canvas, ByVal handler As String, ByVal at As PointF)
     Dim p As PointF = canvas.Viewport.ProjectPoint(at)
     Dim clicks As Integer = If(handler = "OnMouseMove", 0, 1)
     GetType(Control).GetMethod(handler, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(canvas, {New MouseEventArgs(MouseButtons.Left, clicks, CInt(p.X), CInt(p.Y), 0)})

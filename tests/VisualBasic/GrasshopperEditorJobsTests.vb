@@ -22,7 +22,7 @@ Public Class GrasshopperEditorJobsTests
     End While
     Return condition()
   End Function
-  Private Shared Function Centre(ByVal box As RectangleF) As PointF
+  Friend Shared Function Centre(ByVal box As RectangleF) As PointF
     Return New PointF(box.X + 0.5F * box.Width, box.Y + 0.5F * box.Height)
   End Function
 

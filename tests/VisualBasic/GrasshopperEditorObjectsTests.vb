@@ -44,6 +44,20 @@ Public Class GrasshopperEditorObjectsTests
     Dim param As IGH_Param = doc.Objects.OfType(Of Param_Number)().Single(Function(p) p.NickName = "sum")
     Return String.Join(",", param.VolatileData.AllData(True).Select(Function(g) g.ToString()))
   End Function
+  ''' <summary>The document as it opens again from the .gh file it is saved to, enabled and solved.</summary>
+  Private Shared Function Reopened(ByVal doc As GH_Document) As GH_Document
+    Dim file As String = Path.Combine(Path.GetTempPath(), "reopened_" & Guid.NewGuid().ToString("N") & ".gh")
+    Try
+      Assert.True(New GH_DocumentIO(doc).Save(file))
+      Dim io As New GH_DocumentIO()
+      Assert.True(io.Open(file))
+      io.Document.Enabled = True
+      io.Document.NewSolution(False)
+      Return io.Document
+    Finally
+      System.IO.File.Delete(file)
+    End Try
+  End Function
 
   <Fact>
   Public Sub ClusterKeepsTheWiresAcrossItsEdgeAndOpensItsInsideOnDoubleClick()
@@ -58,26 +72,13 @@ Public Class GrasshopperEditorObjectsTests
     Assert.Same(cluster.Params.Output.Single(), doc.Objects.OfType(Of Param_Number)().Single().Sources.Single())
     Assert.Equal("6.5", Sum(doc))
 
-    Dim file As String = Path.Combine(Path.GetTempPath(), "cluster_" & Guid.NewGuid().ToString("N") & ".gh")
-    Try
-      Assert.True(New GH_DocumentIO(doc).Save(file))
-      Dim io As New GH_DocumentIO()
-      Assert.True(io.Open(file))
-      io.Document.Enabled = True
-      io.Document.NewSolution(False)
-      Assert.Equal("6.5", Sum(io.Document))
-    Finally
-      System.IO.File.Delete(file)
-    End Try
+    Assert.Equal("6.5", Sum(Reopened(doc)))
 
     ' A double click opens the inside; an edit there (both inputs of Addition fed by b) reaches
     ' the cluster once the inside is closed.
     cluster.Attributes.ExpireLayout()
     cluster.Attributes.PerformLayout()
-    Dim box As RectangleF = cluster.Attributes.Bounds
-    Dim at As PointF = M.Canvas.Viewport.ProjectPoint(New PointF(box.X + 0.5F * box.Width, box.Y + 0.5F * box.Height))
-    Dim args As New MouseEventArgs(MouseButtons.Left, 2, CInt(at.X), CInt(at.Y), 0)
-    GetType(Control).GetMethod("OnMouseDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(M.Canvas, {args})
+    GrasshopperCanvasInteractionTests.Mouse(M.Canvas, "OnMouseDoubleClick", J.Centre(cluster.Attributes.Bounds))
     Assert.Same(cluster.InternalDocument, M.Canvas.Document)
     Dim inner As IGH_Component = M.Canvas.Document.Objects.OfType(Of IGH_Component)().Single()
     inner.Params.Input(0).RemoveAllSources()
@@ -184,16 +185,6 @@ Public Class GrasshopperEditorObjectsTests
       Assert.Equal(picker.Colour.ToArgb(), output(swatch))
     End Using
 
-    Dim file As String = Path.Combine(Path.GetTempPath(), "swatch_" & Guid.NewGuid().ToString("N") & ".gh")
-    Try
-      Assert.True(New GH_DocumentIO(doc).Save(file))
-      Dim io As New GH_DocumentIO()
-      Assert.True(io.Open(file))
-      io.Document.Enabled = True
-      io.Document.NewSolution(False)
-      Assert.Equal(output(swatch), output(io.Document.Objects.OfType(Of GH_ColourSwatch)().Single()))
-    Finally
-      System.IO.File.Delete(file)
-    End Try
+    Assert.Equal(output(swatch), output(Reopened(doc).Objects.OfType(Of GH_ColourSwatch)().Single()))
   End Sub
 End Class
