@@ -1,7 +1,6 @@
 // Stand-in for the licensing servers: an HTTP and websocket server on 127.0.0.1 that refuses
-// every request (403 and a refusal body) and grants nothing. Through its websocket it can void
-// the leases of the clients connected to it. A test may have discovery answer that the user's
-// evaluation has expired instead.
+// every request (403 and a refusal body) and grants nothing; its websocket logs the clients that
+// connect. A test may have discovery answer that the user's evaluation has expired instead.
 using System;
 using System.Collections.Generic;
 using System.Net;
@@ -55,11 +54,6 @@ namespace LicensingServer
     /// <summary>The requests received, as "METHOD /path?query".</summary>
     public IReadOnlyList<string> Requests { get { lock (_requests) return _requests.ToArray(); } }
 
-    internal readonly List<LeaseSocket> Sockets = new List<LeaseSocket>();
-
-    /// <summary>The number of lease clients connected to the websocket.</summary>
-    public int ConnectedClients { get { lock (Sockets) return Sockets.Count; } }
-
     public RefusingServer Start()
     {
       _server.Start();
@@ -103,14 +97,6 @@ namespace LicensingServer
       response.ContentLength64 = body.Length;
       response.OutputStream.Write(body, 0, body.Length);
       response.Close();
-    }
-
-    /// <summary>Voids the lease of every connected client (cmdLeaseVoid), as a licence administrator would.</summary>
-    public void VoidLeases(bool autoRenegotiate)
-    {
-      LeaseSocket[] sockets;
-      lock (Sockets) sockets = Sockets.ToArray();
-      foreach (var socket in sockets) socket.VoidLease(autoRenegotiate);
     }
 
     public void Dispose()
