@@ -64,6 +64,9 @@ namespace Tests
     /// <summary>The errors and warnings of the component.</summary>
     internal static string Problems(IGH_Component c) => Messages(c, GH_RuntimeMessageLevel.Error) + Messages(c, GH_RuntimeMessageLevel.Warning);
 
+    /// <summary>The one item of the output named so (null when it holds none).</summary>
+    internal static object Output(IGH_Component c, string name) => Values(c, c.Params.IndexOfOutputParam(name)).SingleOrDefault();
+
     /// <summary>The index of the input named so (-1 when it is not shown).</summary>
     internal static int Input(IGH_Component c, string name) => c.Params.IndexOfInputParam(name);
 
@@ -92,9 +95,9 @@ namespace Tests
 
     /// <summary>
     /// The document as the editor has it once it opened it from a file: saved to a .ghx file
-    /// through the kernel's archive, read back and enabled.
+    /// through the kernel's archive, read back, enabled and solved.
     /// </summary>
-    internal static GH_Document Reopen(GH_Document document)
+    internal static GH_Document Solved(GH_Document document)
     {
       var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "saved-" + Guid.NewGuid().ToString("N") + ".ghx");
       try
@@ -103,6 +106,7 @@ namespace Tests
         var io = new GH_DocumentIO();
         Assert.True(io.Open(file));
         io.Document.Enabled = true;
+        io.Document.NewSolution(false);
         return io.Document;
       }
       finally { System.IO.File.Delete(file); }

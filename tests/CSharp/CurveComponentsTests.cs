@@ -186,8 +186,7 @@ namespace Tests
       access.Params.Input[0].AddSource(cache.Params.Output[1]);
       // The tree the first key gives is not overwritten by the null of the key with no data.
       Set(access, 1, "k1", "nokey");
-      var opened = Opened(Reopen(document), access);
-      opened.OnPingDocument().NewSolution(false);
+      var opened = Opened(Solved(document), access);
       Assert.Equal(new object[] { 1, 2, 3 }, Values(opened, 0).ToArray());
     }
 

@@ -20,8 +20,6 @@ namespace Tests
     const string CreateDrawing = "{441f6e4d-0e6c-4314-89fb-de472fae58c4}";
     const string ExtractSlices = "{dae44689-2a6c-4205-a02e-1be384f08f9f}";
 
-    static object Output(IGH_Component c, string name) => Values(c, c.Params.IndexOfOutputParam(name)).SingleOrDefault();
-
     /// <summary>The kernel's geometry of a model object (a friend member of its libraries).</summary>
     static IGH_Goo GeometryOf(Grasshopper.Rhinoceros.Model.ModelObject obj) =>
       (IGH_Goo)typeof(Grasshopper.Rhinoceros.Model.ModelObject).GetProperty("Geometry", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(obj);

@@ -32,8 +32,6 @@ namespace Tests
     const string ContentDetails = "{ed9fbfde-1a0d-4469-a03f-feb54ac3e5cf}";
     const string DataOutput = "{DCD23728-8E0E-4241-94B3-7CC3985031DD}";
 
-    static object Output(IGH_Component c, string name) => Values(c, c.Params.IndexOfOutputParam(name)).SingleOrDefault();
-
     [Fact]
     public void AnnotationUnitsMergeOverridesAndRejectAnUnknownFormat()
     {

@@ -32,16 +32,6 @@ namespace Tests
     const string DataSignal = "{CDEB9D41-399A-4447-BAEA-E520CA743E9F}";
     const string ObjectRenderMaterial = "{2846E179-728A-4146-B0CE-A33E7D591873}";
 
-    static object Output(IGH_Component c, string name) => Values(c, c.Params.IndexOfOutputParam(name)).SingleOrDefault();
-
-    /// <summary>The document read back from its saved form and solved.</summary>
-    static GH_Document Solved(GH_Document document)
-    {
-      var opened = Reopen(document);
-      opened.NewSolution(false);
-      return opened;
-    }
-
     /// <summary>A Bake Content component with its Bake input added and set, baking what the source gives.</summary>
     static IGH_Component Baking(IGH_Component source)
     {
