@@ -62,6 +62,8 @@ Public Class MathComponentsTests
     Dim outOfRange As IGH_Component = Solve("{285DDD8A-5398-4a3e-B3C2-361025711A51}", Strings("a", "b", "c"), New GH_Integer(5), New GH_Boolean(False))
     Assert.Empty(Values(outOfRange, 0))
     Assert.Contains("index too high", Messages(outOfRange, GH_RuntimeMessageLevel.Warning))
+    ' Wrap left unconnected takes its default, False.
+    Assert.Equal(New Object() {"b"}, Values(Solve("{285DDD8A-5398-4a3e-B3C2-361025711A51}", Strings("a", "b", "c"), New GH_Integer(1)), 0).ToArray())
   End Sub
 
   <Fact>
@@ -170,5 +172,7 @@ Public Class MathComponentsTests
     Assert.Equal(New Object() {"a", "b", "c"}, Values(setMap, 0).ToArray())
     Assert.Equal(New Object() {"ab"}, Values(Solve("{01CBD6E3-CCBE-4c24-BAEB-46E10553E18B}", New GH_String("a"), New GH_String("b")), 0).ToArray())
     Assert.Equal(New Object() {"x", "y", "z"}, Values(Solve("{04887D01-504C-480e-B2A2-01EA19CC5922}", New GH_String("x,y,z"), New GH_String(",")), 0).ToArray())
+    ' String Trim's Start and End left unconnected take their default, True: both ends are trimmed.
+    Assert.Equal(New Object() {"x"}, Values(Solve("{E4CB7168-5E32-4c54-B425-5A31C6FD685A}", New GH_String("  x  ")), 0).ToArray())
   End Sub
 End Class

@@ -1058,17 +1058,14 @@ Namespace Grasshopper.Kernel
 #End Region
 
 #Region "Geometry: On..."
-            Public Sub Register_BooleanParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, Optional ByVal bIsList As Boolean = False)
+            Public Sub Register_BooleanParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String)
                 Dim iParam As New Param_Boolean()
                 FixUpParam(iParam, sName, sNickName, sDescription)
-                If bIsList Then iParam.Access = GH_ParamAccess.list
                 RegisterParam(iParam)
             End Sub
-            ''' <summary>
-            ''' bIsList is required here; if it were optional, this signature could not be told
-            ''' apart from the first overload. A four-argument call with a Boolean binds to the
-            ''' first overload's bIsList and sets list access, not a default.
-            ''' </summary>
+            Public Sub Register_BooleanParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As Boolean)
+                Register_BooleanParam(sName, sNickName, sDescription, [Default], False)
+            End Sub
             Public Sub Register_BooleanParam(ByVal sName As String, ByVal sNickName As String, ByVal sDescription As String, ByVal [Default] As Boolean, ByVal bIsList As Boolean)
                 Dim iParam As New Param_Boolean()
                 FixUpParam(iParam, sName, sNickName, sDescription)
