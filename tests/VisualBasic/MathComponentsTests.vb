@@ -62,6 +62,9 @@ Public Class MathComponentsTests
     Dim outOfRange As IGH_Component = Solve("{285DDD8A-5398-4a3e-B3C2-361025711A51}", Strings("a", "b", "c"), New GH_Integer(5), New GH_Boolean(False))
     Assert.Empty(Values(outOfRange, 0))
     Assert.Contains("index too high", Messages(outOfRange, GH_RuntimeMessageLevel.Warning))
+    ' Null Item: a text is neither null nor invalid.
+    Dim nullItem As IGH_Component = Solve("{C74EFD0E-7FE3-4c2d-8C9D-295C5672FB13}", New GH_String("a"))
+    Assert.Equal(New Object() {False, False}, {Values(nullItem, 0).Single(), Values(nullItem, 1).Single()})
     ' Wrap left unconnected takes its default, False.
     Assert.Equal(New Object() {"b"}, Values(Solve("{285DDD8A-5398-4a3e-B3C2-361025711A51}", Strings("a", "b", "c"), New GH_Integer(1)), 0).ToArray())
   End Sub

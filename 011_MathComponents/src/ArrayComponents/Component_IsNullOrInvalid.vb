@@ -44,7 +44,7 @@ Public Class Component_IsNullOrInvalid
             Call DA.SetData(2, "Data does not exist")
         Else
             Call DA.SetData(0, False)
-            Call DA.SetData(1, iItem.IsValid)
+            Call DA.SetData(1, Not iItem.IsValid)
             ' For an existing item, the description comes from the goo's own IsValidWhyNot text.
             Call DA.SetData(2, iItem.IsValidWhyNot)
         End If
