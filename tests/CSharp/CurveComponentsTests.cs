@@ -84,6 +84,15 @@ namespace Tests
       var piece = (Curve)Values(sub, 0).Single();
       Assert.Equal(3.0, piece.GetLength(), 9);
       Assert.Equal(new Point3d(2, 0, 0), piece.PointAtStart);
+      // Half of a circle keeps the circle's points at the same parameters.
+      var half = (Curve)Values(Solve(SubCurve, new Circle(Plane.WorldXY, 2.0), new Interval(0, Math.PI)), 0).Single();
+      Assert.Equal(new Interval(0, Math.PI), half.Domain);
+      Assert.Equal(0.0, half.PointAt(Math.PI / 2).DistanceTo(new Point3d(0, 2, 0)), 9);
+      Assert.Equal(0.0, half.PointAtEnd.DistanceTo(new Point3d(-2, 0, 0)), 9);
+      // So does a piece of a cubic spline across its knots.
+      var spline = NurbsCurve.Create(false, 3, new[] { new Point3d(0, 0, 0), new Point3d(1, 2, 0), new Point3d(3, -1, 1), new Point3d(4, 2, 0), new Point3d(6, 0, 0) });
+      var span = (Curve)Values(Solve(SubCurve, spline, new Interval(0.5, 1.5)), 0).Single();
+      foreach (double t in new[] { 0.5, 1.0, 1.2, 1.5 }) Assert.Equal(0.0, span.PointAt(t).DistanceTo(spline.PointAt(t)), 9);
 
       var offset = Solve(Offset, Line10, 2.0, Plane.WorldXY, 1);
       var moved = (Curve)Values(offset, 0).Single();

@@ -22,6 +22,14 @@ namespace Rhino.Geometry
     public override double GetLength() { return m_arc.Length; }
     public override bool IsArc() { return true; }
     public override bool TryGetArc(out Arc arc) { arc = m_arc; return true; }
+    /// <summary>The arc between the angles of t0 and t1, kept in those parameters.</summary>
+    public override Curve Trim(double t0, double t1)
+    {
+      var arc = m_arc;
+      var a = m_arc.AngleDomain;
+      if (!arc.Trim(new Interval(a.ParameterAt(Domain.NormalizedParameterAt(t0)), a.ParameterAt(Domain.NormalizedParameterAt(t1))))) return null;
+      return new ArcCurve(arc) { Domain = new Interval(t0, t1) };
+    }
     public override bool Reverse() { m_arc.Reverse(); Domain = new Interval(-Domain.T1, -Domain.T0); return true; }
     internal override void ApplyTransform(Transform xform) { m_arc.Transform(xform); }
     internal override GeometryBase DuplicateShallowCopy() { return new ArcCurve(this); }

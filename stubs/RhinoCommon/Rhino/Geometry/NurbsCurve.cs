@@ -102,6 +102,35 @@ namespace Rhino.Geometry
       m_knots = k;
       return true;
     }
+    /// <summary>The piece between t0 and t1 (kept in their parameters): both are inserted as knots of full multiplicity and the control points between them are kept.</summary>
+    public override Curve Trim(double t0, double t1)
+    {
+      var d = Domain;
+      t0 = Math.Max(d.Min, t0); t1 = Math.Min(d.Max, t1);
+      if (!(t1 > t0)) return null;
+      int p = m_order - 1;
+      // full knot vector with the two superfluous end knots, as in Evaluate
+      var U = new List<double> { m_knots[0] }; U.AddRange(m_knots); U.Add(m_knots[m_knots.Length - 1]);
+      var P = m_cv.ToList();
+      foreach (double t in new[] { t0, t1 })
+        while (U.Count(u => u == t) < p)
+        {
+          int k = U.FindLastIndex(u => u <= t);
+          var Q = new List<Point4d>(P.Take(k - p + 1));
+          for (int i = k - p + 1; i <= k; i++)
+          {
+            double a = (t - U[i]) / (U[i + p] - U[i]);
+            Q.Add(new Point4d(a * P[i].X + (1 - a) * P[i - 1].X, a * P[i].Y + (1 - a) * P[i - 1].Y, a * P[i].Z + (1 - a) * P[i - 1].Z, a * P[i].W + (1 - a) * P[i - 1].W));
+          }
+          Q.AddRange(P.Skip(k));
+          U.Insert(k + 1, t); P = Q;
+        }
+      int i0 = U.LastIndexOf(t0) - p, i1 = U.IndexOf(t1) - 1;
+      var c = new NurbsCurve(3, true, m_order, i1 - i0 + 1);
+      c.m_cv = P.GetRange(i0, i1 - i0 + 1).ToArray();
+      c.m_knots = U.GetRange(i0 + 1, c.m_knots.Length).Select(u => Math.Max(t0, Math.Min(t1, u))).ToArray();
+      return c;
+    }
     public override bool IsPolyline() { return m_order == 2; }
     public override bool TryGetPolyline(out Polyline polyline)
     {
