@@ -56,6 +56,23 @@ namespace Tests
     }
 
     [Fact]
+    public void CopySvgToClipboardPutsTheSelectedObjectsOfTheActiveViewOnTheClipboard()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var circle = s.Doc.Objects.AddCircle(new Circle(new Point3d(5, 0, 0), 1));
+        s.Doc.Objects.AddLine(new Point3d(0, 0, 0), new Point3d(10, 0, 0));
+        s.Doc.Objects.Select(circle);
+        s.Run("CopySvgToClipboard");
+        Assert.Contains("Command CopySvgToClipboard: Success", s.Text);
+        var svg = new System.Xml.XmlDocument();
+        svg.Load((Stream)System.Windows.Forms.Clipboard.GetData("image/x-inkscape-svg"));
+        // The circle only: the line is not selected.
+        Assert.Equal("polygon", Assert.Single(svg.GetElementsByTagName("g")[0].ChildNodes.Cast<System.Xml.XmlNode>()).Name);
+      }
+    }
+
+    [Fact]
     public void ExportWritesTheTypedTextAndDotToAModelFileThatReadsBack()
     {
       var folder = NewFolder();

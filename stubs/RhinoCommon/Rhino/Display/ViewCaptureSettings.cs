@@ -76,6 +76,8 @@ namespace Rhino.Display
     {
       if (viewport == null) return false;
       m_viewport = viewport;
+      // The viewport's document is the one captured when none was set.
+      if (Document == null) Document = viewport.ParentView?.Document;
       return true;
     }
 
