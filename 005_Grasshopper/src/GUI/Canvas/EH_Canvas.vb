@@ -126,12 +126,13 @@ Namespace Grasshopper.GUI.Canvas
         End Sub
 
         Private Sub GH_Canvas_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
-            ' Paint never draws anything itself. It copies the buffer filled by Regen, and does
-            ' nothing while there is no buffer, for example during a hi-res export.
+            ' Paint never draws anything itself. It copies the buffer filled by Regen onto the
+            ' graphics of the paint event (the window's graphics the buffer was made on can go
+            ' stale), and does nothing while there is no buffer, for example during a hi-res export.
             If (m_Buffer Is Nothing) Then Return
             If (m_Graphics Is Nothing) Then Return
 
-            m_BufferGraphics.Render()
+            m_BufferGraphics.Render(e.Graphics)
         End Sub
 
         Private Sub GH_Canvas_SizeChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.SizeChanged
