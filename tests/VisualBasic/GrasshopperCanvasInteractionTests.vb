@@ -121,7 +121,10 @@ Public Class GrasshopperCanvasInteractionTests
     Assert.Equal("Addition", GrasshopperEditorMenuTests.ControlOf(Of ListBox)(search, Function(l) True).SelectedItem)
     key(query, Keys.Enter)
     Assert.True(search.IsDisposed)
-    Dim added As RectangleF = canvas.Document.Objects.Single(Function(o) o.Name = "Addition").Attributes.Bounds
+    ' The layout the canvas performs when it draws gives the bounds (the placement leaves it expired).
+    Dim placed As IGH_Attributes = canvas.Document.Objects.Single(Function(o) o.Name = "Addition").Attributes
+    placed.PerformLayout()
+    Dim added As RectangleF = placed.Bounds
     Assert.InRange(added.X + 0.5F * added.Width - at.X, -1.5F, 1.5F)
     Assert.InRange(added.Y + 0.5F * added.Height - at.Y, -1.5F, 1.5F)
   End Sub
