@@ -23,17 +23,26 @@ namespace Tests
     static ScriptPackageTests() => ScriptRuntime.Start();
 
     /// <summary>
-    /// A package source folder on this machine holding one package with one library.
+    /// A library, Greeting.dll, written into the folder.
     /// </summary>
-    static string MakePackageSource()
+    static string MakeLibrary(string folder)
     {
-      var source = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-nuget-" + Guid.NewGuid().ToString("N"))).FullName;
-      var dll = Path.Combine(source, "Greeting.dll");
+      var dll = Path.Combine(folder, "Greeting.dll");
       var compilation = CSharpCompilation.Create("Greeting",
         new[] { CSharpSyntaxTree.ParseText("namespace Greeting { public static class Greeter { public static string Hello(object name) => \"Hello \" + name; } }") },
         new[] { MetadataReference.CreateFromFile(typeof(object).Assembly.Location) },
         new CSharpCompilationOptions(OutputKind.DynamicallyLinkedLibrary));
       Assert.True(compilation.Emit(dll).Success);
+      return dll;
+    }
+
+    /// <summary>
+    /// A package source folder on this machine holding one package with one library.
+    /// </summary>
+    static string MakePackageSource()
+    {
+      var source = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-nuget-" + Guid.NewGuid().ToString("N"))).FullName;
+      var dll = MakeLibrary(source);
 
       var builder = new PackageBuilder { Id = "Greeting", Version = NuGetVersion.Parse("1.0.0"), Description = "Greets." };
       builder.Authors.Add("tests");
@@ -62,6 +71,22 @@ namespace Tests
       code.Run(context);
 
       Assert.Equal("Hello script", context.Outputs.Get("c"));
+    }
+
+    [Fact]
+    public void LibraryNamedByPathInHeaderIsReferenced()
+    {
+      var dll = MakeLibrary(Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-lib-" + Guid.NewGuid().ToString("N"))).FullName);
+      var code = RhinoCode.CreateCode($"// #! csharp\n#r \"{dll}\"\nusing Greeting;\nc = Greeter.Hello(a);\n");
+      code.Inputs.Add("a");
+      code.Outputs.Add("c");
+      var context = new RunContext("test");
+      context.Inputs.Set("a", "library");
+      context.Outputs.Set("c");
+
+      code.Run(context);
+
+      Assert.Equal("Hello library", context.Outputs.Get("c"));
     }
 
     [Fact]

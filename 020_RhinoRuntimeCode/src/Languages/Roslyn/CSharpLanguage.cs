@@ -29,10 +29,12 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
         if (registry.OfIdentity(Identity) is null)
           registry.Register(new CSharpLanguage());
 
-      // The packages a .NET script names come from NuGet.
+      // The packages a .NET script names come from NuGet, the libraries it names by path
+      // (#r "path.dll") from the library files.
       lock (RhinoCode.PackageEnvirons)
-        if (RhinoCode.PackageEnvirons.OfIdentity(NuGetEnvirons.User.Id) is null)
-          RhinoCode.PackageEnvirons.Register(NuGetEnvirons.User);
+        foreach (var environs in new IEnvirons[] { NuGetEnvirons.User, LibraryFileEnvirons.User })
+          if (RhinoCode.PackageEnvirons.OfIdentity(environs.Id) is null)
+            RhinoCode.PackageEnvirons.Register(environs);
     }
 
     public override LanguageIdentity Id => Identity;
