@@ -145,6 +145,17 @@ namespace Tests
     }
 
     [Fact]
+    public void Python3ScriptRunsAsTheMainModule()
+    {
+      var code = RhinoCode.CreateCode("#! python 3\ndef main():\n    return 5\nif __name__ == '__main__':\n    c = main()\n");
+      code.Outputs.Add("c");
+
+      var context = Run(code);
+
+      Assert.Equal(5, context.Outputs.Get("c"));
+    }
+
+    [Fact]
     public void Python3RuntimeErrorNamesItsLine()
     {
       var code = RhinoCode.CreateCode("#! python 3\nx = 0\ny = 10 / x\n");

@@ -93,7 +93,7 @@ namespace Rhino.Runtime.Code.Languages.Python
         Compile(new BuildContext(context));
 
       using (Py.GIL())
-      using (var scope = Py.CreateScope())
+      using (var scope = Py.CreateScope("__main__"))
       {
         foreach (var name in context.Inputs.Parameters)
           scope.Set(name, context.Inputs.Get(name));
