@@ -134,14 +134,16 @@ namespace Tests
     [Fact]
     public void Python3ScriptRunsWithInputsAndOutputs()
     {
-      var code = RhinoCode.CreateCode("#! python 3\nimport math\nc = math.gcd(a, b)\n");
+      var code = RhinoCode.CreateCode("#! python 3\nimport math\nc = math.gcd(a, b)\nd = c > 5\n");
       code.Inputs.Add("a");
       code.Inputs.Add("b");
       code.Outputs.Add("c");
+      code.Outputs.Add("d");
 
       var context = Run(code, ("a", 12), ("b", 18));
 
       Assert.Equal(6, context.Outputs.Get("c"));
+      Assert.Equal(true, context.Outputs.Get("d"));
     }
 
     [Fact]

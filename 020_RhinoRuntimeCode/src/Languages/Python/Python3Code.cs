@@ -113,7 +113,8 @@ namespace Rhino.Runtime.Code.Languages.Python
     {
       if (value is null || value.IsNone())
         return null;
-      if (PyInt.IsIntType(value))
+      // A bool is an int to Python: it stays a bool.
+      if (PyInt.IsIntType(value) && value.GetPythonType().Name != "bool")
       {
         long number = value.As<long>();
         return number >= int.MinValue && number <= int.MaxValue ? (object)(int)number : number;
