@@ -152,6 +152,32 @@ namespace Tests
     }
 
     [Fact]
+    public void FindGoesBackwardAndReplacesByRegularExpression()
+    {
+      m_registry.RunLine("ScriptEditor");
+      var rce = RCE.Editors.Single();
+      var editor = rce.NewCode("// #! csharp\nvar ab = 1;\nvar abc = ab;\n");
+
+      var form = Shown<FindAndReplaceForm>(() => rce.Execute("editor.findReplace"));
+      form.FindChild<TextArea>("findText").Text = "ab";
+      WaitFor(() => form.FindChild<Label>("hitsLbl").Text == "3 hits");
+      Assert.Equal(17, editor.Control.CaretIndex);
+
+      // Previous: from the first match back round to the last.
+      form.FindChild<RadioButtonList>("directionRadioButtonList").SelectedIndex = 0;
+      form.FindChild<Button>("findBtn").PerformClick();
+      WaitFor(() => editor.Control.CaretIndex == 35);
+
+      form.FindChild<RadioButtonList>("useRadioButtonList").SelectedIndex = 1;
+      form.FindChild<TextArea>("findText").Text = "a(b)c";
+      WaitFor(() => form.FindChild<Label>("hitsLbl").Text == "1 hit");
+      form.FindChild<TextArea>("replaceText").Text = "x$1";
+      form.FindChild<CheckBox>("replaceAllChk").Checked = true;
+      form.FindChild<Button>("replaceBtn").PerformClick();
+      WaitFor(() => (string)editor.Code.Text == "// #! csharp\nvar ab = 1;\nvar xb = ab;\n");
+    }
+
+    [Fact]
     public void AutocompleteAndSignatureHelpListWhatTheLanguageGives()
     {
       m_registry.RunLine("ScriptEditor");

@@ -32,6 +32,11 @@ namespace Eto.Headless
       {
         case "Enabled": case "Visible": return true;
         case "SelectedIndex": return -1;
+        // as on a native platform, a container loads its controls when it loads
+        case "RecurseToChildren": return true;
+        case "VisualControls":
+          if (Widget is Eto.Forms.Container container) return container.Controls;
+          break;
         case "ID": return null;
         // the platform has one screen, of a common size, and every window is on it
         case "PrimaryScreen": case "Screen":
