@@ -93,7 +93,7 @@ namespace Rhino.Runtime.Code.Languages.Python
         Compile(new BuildContext(context));
 
       using (Py.GIL())
-      using (var scope = Py.CreateScope())
+      using (var scope = Py.CreateScope("__main__"))
       {
         foreach (var name in context.Inputs.Parameters)
           scope.Set(name, context.Inputs.Get(name));
@@ -113,7 +113,8 @@ namespace Rhino.Runtime.Code.Languages.Python
     {
       if (value is null || value.IsNone())
         return null;
-      if (PyInt.IsIntType(value))
+      // A bool is an int to Python: it stays a bool.
+      if (PyInt.IsIntType(value) && value.GetPythonType().Name != "bool")
       {
         long number = value.As<long>();
         return number >= int.MinValue && number <= int.MaxValue ? (object)(int)number : number;
