@@ -31,6 +31,7 @@ namespace Tests
     const string DataOutput = "{DCD23728-8E0E-4241-94B3-7CC3985031DD}";
     const string DataSignal = "{CDEB9D41-399A-4447-BAEA-E520CA743E9F}";
     const string ObjectRenderMaterial = "{2846E179-728A-4146-B0CE-A33E7D591873}";
+    const string GlassMaterial = "{d702665d-e5ef-4eb0-bae2-5ae97e437cf0}";
 
     /// <summary>A Bake Content component with its Bake input added and set, baking what the source gives.</summary>
     static IGH_Component Baking(IGH_Component source)
@@ -231,6 +232,19 @@ namespace Tests
       Assert.Equal("", Problems(opened));
       Assert.Equal((int)Rhino.DocObjects.ObjectMaterialSource.MaterialFromLayer, System.Convert.ToInt32(Output(opened, "Source")));
       Assert.IsAssignableFrom<Grasshopper.Rhinoceros.Render.ObjectRenderMaterial>(opened.Params.Output[0].VolatileData.AllData(true).Single());
+    }
+
+    [Fact]
+    public void GlassMaterialOfASavedDocumentKeepsItsColour()
+    {
+      var c = PlaceAll(GlassMaterial);
+      Set(c, Input(c, "Name"), "Red Glass");
+      Set(c, Input(c, "Colour"), new GH_Colour(System.Drawing.Color.Red));
+      var opened = Opened(Solved(c.OnPingDocument()), c);
+      Assert.Equal("", Problems(opened));
+      Assert.Equal(System.Drawing.Color.Red.ToArgb(), ((System.Drawing.Color)Output(opened, "Colour")).ToArgb());
+      var material = (Grasshopper.Rhinoceros.Render.ModelRenderMaterial)opened.Params.Output[0].VolatileData.AllData(true).Single();
+      Assert.Equal(Rhino.Render.ContentUuids.GlassMaterialType, material.ToAttributes().RenderMaterial.TypeId);
     }
   }
 }
