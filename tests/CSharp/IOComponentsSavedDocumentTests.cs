@@ -32,6 +32,7 @@ namespace Tests
     const string DataSignal = "{CDEB9D41-399A-4447-BAEA-E520CA743E9F}";
     const string ObjectRenderMaterial = "{2846E179-728A-4146-B0CE-A33E7D591873}";
     const string GlassMaterial = "{d702665d-e5ef-4eb0-bae2-5ae97e437cf0}";
+    const string PhysicalSkyTexture = "{816e5250-e64b-460c-bbfb-a8dfc7d447ba}";
 
     /// <summary>A Bake Content component with its Bake input added and set, baking what the source gives.</summary>
     static IGH_Component Baking(IGH_Component source)
@@ -245,6 +246,18 @@ namespace Tests
       Assert.Equal(System.Drawing.Color.Red.ToArgb(), ((System.Drawing.Color)Output(opened, "Colour")).ToArgb());
       var material = (Grasshopper.Rhinoceros.Render.ModelRenderMaterial)opened.Params.Output[0].VolatileData.AllData(true).Single();
       Assert.Equal(Rhino.Render.ContentUuids.GlassMaterialType, material.ToAttributes().RenderMaterial.TypeId);
+    }
+  
+    [Fact]
+    public void PhysicalSkyTextureOfASavedDocumentTellsItsSunSize()
+    {
+      var c = PlaceAll(PhysicalSkyTexture);
+      Set(c, Input(c, "Name"), "Sky");
+      Set(c, Input(c, "Sun Size"), 2.5);
+      var opened = Opened(Solved(c.OnPingDocument()), c);
+      Assert.Equal("", Problems(opened));
+      Assert.Equal(2.5, System.Convert.ToDouble(Output(opened, "Sun Size")), 6);
+      Assert.Equal(true, Output(opened, "Use Document Sun"));
     }
   }
 }

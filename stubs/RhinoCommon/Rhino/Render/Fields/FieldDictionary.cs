@@ -67,12 +67,14 @@ namespace Rhino.Render.Fields
     public Field Add(string key, DateTime value) { return AddField(key, value, key); }
     public Field Add(string key, byte[] value) { return AddField(key, value, key); }
 
-    /// <summary>Sets the value of the named field, adding the field when it is missing.</summary>
+    /// <summary>Sets the value of the named field, adding the field when it is missing; a number set on a
+    /// field of another number type is converted to the field's type.</summary>
     void SetField(string key, object value, RenderContent.ChangeContexts cc)
     {
       var f = GetField(key);
       if (f == null) { AddField(key, value, key); }
-      else f.Value = value;
+      else f.Value = f.Value is IConvertible && value is IConvertible && !(f.Value is string) && !(value is string) && f.Value.GetType() != value.GetType()
+        ? Convert.ChangeType(value, f.Value.GetType(), CultureInfo.InvariantCulture) : value;
       Owner?.OnFieldChanged(cc);
     }
     public void Set(string key, bool value) { SetField(key, value, RenderContent.ChangeContexts.Program); }
