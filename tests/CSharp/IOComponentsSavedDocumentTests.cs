@@ -33,6 +33,7 @@ namespace Tests
     const string ObjectRenderMaterial = "{2846E179-728A-4146-B0CE-A33E7D591873}";
     const string GlassMaterial = "{d702665d-e5ef-4eb0-bae2-5ae97e437cf0}";
     const string PhysicalSkyTexture = "{816e5250-e64b-460c-bbfb-a8dfc7d447ba}";
+    const string PrintWidth = "{52a53903-46bf-42c2-818f-c23344fc53c5}";
 
     /// <summary>A Bake Content component with its Bake input added and set, baking what the source gives.</summary>
     static IGH_Component Baking(IGH_Component source)
@@ -258,6 +259,15 @@ namespace Tests
       Assert.Equal("", Problems(opened));
       Assert.Equal(2.5, System.Convert.ToDouble(Output(opened, "Sun Size")), 6);
       Assert.Equal(true, Output(opened, "Use Document Sun"));
+    }
+  
+    [Fact]
+    public void PrintWidthInputOfASavedDocumentNamesItsTypeWhenEmpty()
+    {
+      var c = PlaceAll(PrintWidth);
+      var width = Opened(Solved(c.OnPingDocument()), c).Params.Input[Input(c, "Width")];
+      // The input's tooltip and its Set Multiple menu item name the type.
+      Assert.Equal("Empty Print Width list", ((IGH_InstanceDescription)width).InstanceDescription);
     }
   }
 }

@@ -637,11 +637,14 @@ Namespace Grasshopper.Kernel
         Public Overridable ReadOnly Property TypeName() As String Implements IGH_Param.TypeName
             Get
                 ' The first non-null item names the type. With no data, or only nulls, a fresh
-                ' default instance of T gives the name.
+                ' default instance of T gives the name; a parameter that makes none names T by its
+                ' TypeName attribute, else by its class name.
                 For Each Data As T In m_data
                     If Not Data Is Nothing Then Return Data.TypeName
                 Next
-                Return Me.InstantiateT.TypeName
+                Dim proxy As T = Me.InstantiateT()
+                If proxy Is Nothing Then Return If(Reflection.CustomAttributeExtensions.GetCustomAttribute(Of TypeNameAttribute)(GetType(T))?.TypeName, GetType(T).Name)
+                Return proxy.TypeName
             End Get
         End Property
 #End Region
