@@ -132,6 +132,19 @@ namespace Tests
     }
 
     [Fact]
+    public void AnEscTypedAheadCancelsTheSlowIntegration()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // Run interactively, the last integration runs until Esc is pressed.
+        var run = System.Threading.Tasks.Task.Run(() => s.Run("TestIntegrate1DCurve Esc"));
+        Assert.True(run.Wait(TimeSpan.FromSeconds(60)));
+        Assert.Matches(@"Esc cancel: canceled, \d+ integrand evaluations, .* result = NaN -> PASS", s.Text);
+        Assert.Contains("Command TestIntegrate1DCurve: Success", s.Text);
+      }
+    }
+
+    [Fact]
     public void CatenaryCommandsHangTheCurvesBetweenTheEnds()
     {
       using (var s = new CommandsTests.Session())

@@ -29,7 +29,7 @@ namespace Rhino
     public static string SchemeName => "Default";
     /// <summary>The stand-in host shows no main window.</summary>
     public static IntPtr MainWindowHandle() { return IntPtr.Zero; }
-    /// <summary>Raised when the user presses Esc (no key reaches the stand-in's console commands).</summary>
+    /// <summary>Raised when the user presses Esc: an Esc typed ahead or posted to the running command while it waits.</summary>
     public static event EventHandler EscapeKeyPressed;
     /// <summary>The id of the host program (the stand-in's own).</summary>
     public static Guid CurrentRhinoId { get; } = new Guid("5b0b8c1e-3f7e-4d59-9a39-6f1d2c7b8a40");
@@ -72,8 +72,15 @@ namespace Rhino
         posted();
       }
     }
-    /// <summary>Lets pending window messages run.</summary>
-    public static void Wait() { RunPosted(); System.Windows.Forms.Application.DoEvents(); }
+    /// <summary>Lets pending window messages run; an Esc next in the typed items is the Esc key to those who listen for it.</summary>
+    public static void Wait()
+    {
+      RunPosted();
+      System.Windows.Forms.Application.DoEvents();
+      if (EscapeKeyPressed == null || s_typed.Count == 0 || !string.Equals(s_typed.Peek(), "Esc", StringComparison.OrdinalIgnoreCase)) return;
+      s_typed.Dequeue();
+      EscapeKeyPressed(null, EventArgs.Empty);
+    }
     public static void Wait(int milliseconds) { System.Threading.Thread.Sleep(Math.Max(0, milliseconds)); Wait(); }
     /// <summary>The number of commands running (nested ones count too).</summary>
     public static int InCommand() { return Commands.Command.GetCommandStack().Length; }
