@@ -609,6 +609,24 @@ namespace Tests
         }
       }
     }
+
+    [Fact]
+    public void GlobalEdgeContinuityListsOnlyTheEdgeTwoSquaresShare()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var panelId = global::Commands.Commands.GlobalEdgeContinuity.GECPanel.PanelId;
+        if (!Panels.IsPanelRegistered(panelId))
+          Panels.RegisterPanel(null, typeof(global::Commands.Commands.GlobalEdgeContinuity.GECPanel), "Global Edge Continuity", (System.Drawing.Icon)null, "");
+        var a = s.Doc.Objects.AddBrep(Brep.CreateFromCornerPoints(new Point3d(0, 0, 0), new Point3d(1, 0, 0), new Point3d(1, 1, 0), new Point3d(0, 1, 0), 0.001));
+        var b = s.Doc.Objects.AddBrep(Brep.CreateFromCornerPoints(new Point3d(1, 0, 0), new Point3d(2, 0, 0), new Point3d(2, 1, 0), new Point3d(1, 1, 0), 0.001));
+        s.Run("GlobalEdgeContinuity " + a + " " + b + " \"\"");
+        // The free edges beside the other square (meeting it at a corner) are no pair.
+        var row = Assert.Single(GridRows(global::Commands.Commands.GlobalEdgeContinuity.GECPanel.FromDocument(s.Doc.RuntimeSerialNumber)));
+        Assert.True(RowValue(row, "Dist") < 1e-6);
+        Assert.Equal(0.0, RowValue(row, "Tan"), 3);
+      }
+    }
     [Fact]
     public void ScriptedPatchFillsTheSquareOfFourLines()
     {

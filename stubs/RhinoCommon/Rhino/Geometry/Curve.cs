@@ -778,12 +778,34 @@ namespace Rhino.Geometry
       ribbons = Brep.CreateFromSweep(this, offset, profiles, false, parameters.OffsetTolerance);
       return offset;
     }
-    /// <summary>Pulls onto planar faces (a projection onto the face plane); other faces are not modelled (null).</summary>
+    /// <summary>Pulls onto planar faces (a projection onto the face plane) and keeps the pieces on the face; other faces are not modelled (null).</summary>
     public static Curve[] PullToBrepFace(Curve curve, BrepFace face, double tolerance)
     {
       if (curve == null || face == null || !face.TryGetPlane(out Plane plane, tolerance)) return null;
       var c = (Curve)curve.Duplicate();
-      return c.Transform(Geometry.Transform.PlanarProjection(plane)) ? new[] { c } : null;
+      if (!c.Transform(Geometry.Transform.PlanarProjection(plane))) return null;
+      Func<double, bool> on = t => { plane.ClosestParameter(c.PointAt(t), out double u, out double v); return face.IsPointOnFace(u, v) != PointFaceRelation.Exterior; };
+      var d = c.Domain;
+      var pieces = new List<Curve>();
+      for (int i = 0, start = -1; i <= Samples + 1; i++)
+      {
+        bool inside = i <= Samples && on(d.ParameterAt((double)i / Samples));
+        if (inside && start < 0) start = i;
+        if (inside || start < 0) continue;
+        // the samples start..i-1 are on the face: the piece's ends are where the curve leaves it
+        double t0 = start == 0 ? d.T0 : Crossing(on, d.ParameterAt((start - 1.0) / Samples), d.ParameterAt((double)start / Samples));
+        double t1 = i > Samples ? d.T1 : Crossing(on, d.ParameterAt((double)i / Samples), d.ParameterAt((i - 1.0) / Samples));
+        var piece = start == 0 && i > Samples ? c : Math.Abs(t1 - t0) > RhinoMath.ZeroTolerance ? c.Trim(t0, t1) : null;
+        if (piece != null) pieces.Add(piece);
+        start = -1;
+      }
+      return pieces.ToArray();
+    }
+    /// <summary>Between a parameter off the face and one on it, where the curve reaches the face.</summary>
+    static double Crossing(Func<double, bool> on, double off, double at)
+    {
+      for (int k = 0; k < 50; k++) { double m = 0.5 * (off + at); if (on(m)) at = m; else off = m; }
+      return at;
     }
     public Curve[] PullToBrepFace(BrepFace face, double tolerance) { return PullToBrepFace(this, face, tolerance); }
     /// <summary>Projection onto a brep is not modelled: null.</summary>
