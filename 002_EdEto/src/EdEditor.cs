@@ -317,6 +317,7 @@ namespace Ed.Eto
                     _autocomplete = new AutocompleteWindow(() => { });
                     _autocomplete.SetWindowLocation(0, 0);
                     _autocomplete.Show();
+                    Ed.CountCompletionPopup();
                 }
                 _completionItems = items;
                 _completionStart = caret;
@@ -406,6 +407,7 @@ namespace Ed.Eto
                 {
                     _signatureHelp = new SignatureHelpWindow(() => { });
                     _signatureHelp.Show();
+                    Ed.CountSignaturePopup();
                 }
                 var position = OffsetToPosition(Text, caret);
                 _signatureHelp.SetSignatureHelpItems(items, (position.Line, position.Column));

@@ -678,5 +678,29 @@ namespace Tests
         Assert.Equal(before + 100, count());
       }
     }
+    [Fact]
+    public void ScriptEditorNativePopupsSwitchesAreSetFromThePrompt()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        try
+        {
+          s.Run("TestScriptEditorNativePopups CsPopups=Monaco Signature=Below Statistics \"\"");
+          Assert.Contains("Command TestScriptEditorNativePopups: Success", s.Text);
+          Assert.Contains("Native popups opened:", s.Text);
+          Assert.False(Ed.Eto.Ed.NativePopupsCSharp);
+          Assert.False(Rhino.Runtime.Code.RhinoCode.DetailedEditorDocsCSharp);
+          Assert.True(Ed.Eto.Ed.NativePopupsSignatureBelow);
+          Assert.True(Ed.Eto.Ed.NativePopupsPython);
+          Assert.Contains("C# popups: monaco, signature help: below the line", s.Text);
+        }
+        finally
+        {
+          Ed.Eto.Ed.NativePopupsCSharp = true;
+          Ed.Eto.Ed.NativePopupsSignatureBelow = false;
+        }
+      }
+    }
+
   }
 }

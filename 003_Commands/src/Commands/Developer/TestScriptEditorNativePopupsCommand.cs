@@ -85,9 +85,9 @@ namespace Commands.Commands.Developer
           DumpNativePopups((string)dump.GetValue(null));
       }
 
-      // Nothing is written unless the prompt ended successfully, so cancelling keeps the previous
-      // values.
-      if (go.CommandResult() != Result.Success)
+      // Nothing is written unless the prompt ended successfully (Enter ends it so), so cancelling
+      // keeps the previous values.
+      if (go.Result() != GetResult.Nothing && go.CommandResult() != Result.Success)
         return go.CommandResult();
 
       // The detailed docs settings follow the native popup choice of the same language.
