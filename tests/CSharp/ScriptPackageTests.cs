@@ -90,6 +90,23 @@ namespace Tests
     }
 
     [Fact]
+    public void LoadedLibraryNamedWithoutExtensionIsReferenced()
+    {
+      // The library is loaded in this process; the script names it as a loaded one is named.
+      var loaded = typeof(System.Xml.Linq.XElement).Assembly.GetName().Name;
+      var code = RhinoCode.CreateCode($"// #! csharp\n#r \"{loaded}\"\nusing System.Xml.Linq;\nc = new XElement(\"a\", a).ToString();\n");
+      code.Inputs.Add("a");
+      code.Outputs.Add("c");
+      var context = new RunContext("test");
+      context.Inputs.Set("a", "xml");
+      context.Outputs.Set("c");
+
+      code.Run(context);
+
+      Assert.Equal("<a>xml</a>", context.Outputs.Get("c"));
+    }
+
+    [Fact]
     public void PackageNoSourceHoldsFailsTheRestore()
     {
       var paths = NuGetEnvirons.User.SearchPaths.ToArray();

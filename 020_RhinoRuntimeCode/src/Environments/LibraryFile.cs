@@ -126,7 +126,7 @@ namespace Rhino.Runtime.Code.Environments
 
     /// <summary>
     /// Matches the simple assembly name to the Id with its extension removed, so "Foo.dll" finds
-    /// assembly "Foo". The first match wins when several are loaded. Dynamic assemblies are skipped
+    /// assembly "Foo"; a bare name ("System.Xml.Linq") is matched whole. The first match wins when several are loaded. Dynamic assemblies are skipped
     /// because they have no file.
     /// </summary>
     protected static bool TryGetGetLoadedAssembly(PackageSpec pkgSpec, out LibraryFile file)
@@ -136,7 +136,7 @@ namespace Rhino.Runtime.Code.Environments
       if (string.IsNullOrEmpty(pkgSpec.Id))
         return false;
 
-      var id = Path.GetFileNameWithoutExtension(pkgSpec.Id);
+      var id = pkgSpec.Id.IsLibraryFile() ? Path.GetFileNameWithoutExtension(pkgSpec.Id) : pkgSpec.Id;
       var assembly = AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(a => a.GetName().Name == id);
       if (assembly != null && !assembly.IsDynamic && assembly.Location != null)
       {
