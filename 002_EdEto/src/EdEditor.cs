@@ -87,6 +87,13 @@ namespace Ed.Eto
         }
 
         /// <summary>
+        /// Whether the Tab key indents with spaces, to the next tab stop, instead of a tab.
+        /// </summary>
+        public bool IndentWithSpaces { get; set; }
+
+        public int TabSize { get; set; } = 4;
+
+        /// <summary>
         /// Characters that open the completion popup when typed.
         /// </summary>
         public IEnumerable<char> CompletionTriggers { get; set; } = new[] { '.' };
@@ -207,6 +214,12 @@ namespace Ed.Eto
             if (e.Key == Keys.Space && e.Control)
             {
                 _ = ShowCompletionsAsync();
+                e.Handled = true;
+            }
+            else if (e.KeyData == Keys.Tab && IndentWithSpaces && !ReadOnly)
+            {
+                var column = OffsetToPosition(Text, CaretIndex).Column - 1;
+                InsertText(new string(' ', TabSize - column % TabSize));
                 e.Handled = true;
             }
         }

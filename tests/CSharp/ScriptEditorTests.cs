@@ -57,6 +57,14 @@ namespace Tests
         ed.InsertText(c.ToString());
     }
 
+    /// <summary>Presses Tab in the editor's text area; true when the editor handled the key.</summary>
+    static bool PressTab(Ed.Eto.EdEditor ed)
+    {
+      var key = new KeyEventArgs(Keys.Tab, KeyEventType.KeyDown);
+      typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(ed.Content, new object[] { key });
+      return key.Handled;
+    }
+
     static void WaitFor(Func<bool> condition)
     {
       var until = DateTime.Now.AddSeconds(20);
@@ -201,6 +209,24 @@ namespace Tests
       Assert.Contains(ed.SignatureHelpItems, s => s.parameters.Select(p => p.label).SequenceEqual(new[] { "int startIndex", "int length" }));
       Type(ed, "1,");
       Assert.Equal(1, ed.ActiveParameter);
+    }
+
+    [Fact]
+    public void TabIndentsWithSpacesUntilToggledToTabs()
+    {
+      var path = Script("indent.py", "#! python 3\nif True:\n");
+      m_registry.RunLine("-ScriptEditor " + path);
+      var rce = RCE.Editors.Single();
+      var ed = rce.ActiveState.ActiveCode.Control;
+      ed.CaretIndex = ed.Text.Length;
+
+      Assert.True(PressTab(ed));
+      Assert.Equal("#! python 3\nif True:\n    ", ed.Text);
+
+      Assert.True(rce.Execute("editor.toggleWhitespaceIndents"));
+      Assert.False(rce.GetCommand("editor.toggleWhitespaceIndents").Highlighted);
+      // The key is left to the text area, which types a tab.
+      Assert.False(PressTab(ed));
     }
 
     [Fact]

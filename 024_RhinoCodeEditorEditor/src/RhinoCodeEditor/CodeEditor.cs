@@ -62,7 +62,9 @@ public sealed class CodeEditor : IDisposable
     Control.TextChanged += OnControlTextChanged;
     Code.Text.Changed += OnCodeTextChanged;
     Code.Diagnostics.Changed += OnDiagnosticsChanged;
+    Editor.ActiveOptions.Changed += OnOptionsChanged;
     ApplyTheme(ThemeRegistry.ActiveTheme);
+    OnOptionsChanged(OptionsScope.EditingOptions);
     OnDiagnosticsChanged(Code);
   }
 
@@ -124,6 +126,14 @@ public sealed class CodeEditor : IDisposable
 
     SetModified(false);
     return true;
+  }
+
+  void OnOptionsChanged(OptionsScope scope)
+  {
+    var options = Editor.ActiveOptions.GetEditorOptions(Code.Language.Id);
+    // Unset indents with spaces, as the indent toggle shows it.
+    Control.IndentWithSpaces = options.WhiteSpaceIndent ?? true;
+    Control.TabSize = options.TabSize ?? Control.TabSize;
   }
 
   #endregion Text
@@ -246,6 +256,7 @@ public sealed class CodeEditor : IDisposable
     Control.TextChanged -= OnControlTextChanged;
     Code.Text.Changed -= OnCodeTextChanged;
     Code.Diagnostics.Changed -= OnDiagnosticsChanged;
+    Editor.ActiveOptions.Changed -= OnOptionsChanged;
     Control.Dispose();
   }
 }
