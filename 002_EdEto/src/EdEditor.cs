@@ -317,7 +317,13 @@ namespace Ed.Eto
             if (CompletionProvider is null)
                 return;
             var caret = CaretIndex;
-            var items = await CompletionProvider(caret) ?? new List<CompletionItem>();
+            // The word typed before the caret is completed whole: the items are asked for at its
+            // start, filtered by it, and put in its place.
+            var text = Text;
+            var start = Math.Min(caret, text.Length);
+            while (start > 0 && (char.IsLetterOrDigit(text[start - 1]) || text[start - 1] == '_'))
+                start--;
+            var items = await CompletionProvider(start) ?? new List<CompletionItem>();
             await InvokeAsync(() =>
             {
                 if (items.Count == 0)
@@ -333,8 +339,10 @@ namespace Ed.Eto
                     Ed.CountCompletionPopup();
                 }
                 _completionItems = items;
-                _completionStart = caret;
+                _completionStart = start;
                 _autocomplete.SetCompletionItems(items);
+                if (caret > start)
+                    UpdateCompletionFilter(caret);
                 CompletionsShown?.Invoke(this, EventArgs.Empty);
             });
         }

@@ -57,10 +57,10 @@ namespace Tests
         ed.InsertText(c.ToString());
     }
 
-    /// <summary>Presses Tab in the editor's text area; true when the editor handled the key.</summary>
-    static bool PressTab(Ed.Eto.EdEditor ed)
+    /// <summary>Presses a key in the editor's text area; true when the editor handled it.</summary>
+    static bool Press(Ed.Eto.EdEditor ed, Keys keys)
     {
-      var key = new KeyEventArgs(Keys.Tab, KeyEventType.KeyDown);
+      var key = new KeyEventArgs(keys, KeyEventType.KeyDown);
       typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(ed.Content, new object[] { key });
       return key.Handled;
     }
@@ -212,6 +212,22 @@ namespace Tests
     }
 
     [Fact]
+    public void CompletionAskedForInAWordCompletesThatWord()
+    {
+      m_registry.RunLine("ScriptEditor");
+      var ed = RCE.Editors.Single().NewCode("// #! csharp\nvar name = \"abc\";\nname.Subs").Control;
+      ed.CaretIndex = ed.Text.Length;
+
+      Assert.True(Press(ed, Keys.Control | Keys.Space));
+      WaitFor(() => ed.HasCompletions);
+      Assert.Contains(ed.CompletionItems, i => i.label == "Length");
+      Assert.Equal("Substring", ed.SelectedCompletionItem.label);
+
+      Press(ed, Keys.Enter);
+      Assert.EndsWith("\nname.Substring", ed.Text);
+    }
+
+    [Fact]
     public void TabIndentsWithSpacesUntilToggledToTabs()
     {
       var path = Script("indent.py", "#! python 3\nif True:\n");
@@ -220,13 +236,13 @@ namespace Tests
       var ed = rce.ActiveState.ActiveCode.Control;
       ed.CaretIndex = ed.Text.Length;
 
-      Assert.True(PressTab(ed));
+      Assert.True(Press(ed, Keys.Tab));
       Assert.Equal("#! python 3\nif True:\n    ", ed.Text);
 
       Assert.True(rce.Execute("editor.toggleWhitespaceIndents"));
       Assert.False(rce.GetCommand("editor.toggleWhitespaceIndents").Highlighted);
       // The key is left to the text area, which types a tab.
-      Assert.False(PressTab(ed));
+      Assert.False(Press(ed, Keys.Tab));
     }
 
     [Fact]
