@@ -87,6 +87,13 @@ namespace Ed.Eto
         }
 
         /// <summary>
+        /// Whether the Tab key indents with spaces, to the next tab stop, instead of a tab.
+        /// </summary>
+        public bool IndentWithSpaces { get; set; }
+
+        public int TabSize { get; set; } = 4;
+
+        /// <summary>
         /// Characters that open the completion popup when typed.
         /// </summary>
         public IEnumerable<char> CompletionTriggers { get; set; } = new[] { '.' };
@@ -209,6 +216,12 @@ namespace Ed.Eto
                 _ = ShowCompletionsAsync();
                 e.Handled = true;
             }
+            else if (e.KeyData == Keys.Tab && IndentWithSpaces && !ReadOnly)
+            {
+                var column = OffsetToPosition(Text, CaretIndex).Column - 1;
+                InsertText(new string(' ', TabSize - column % TabSize));
+                e.Handled = true;
+            }
         }
 
         void OnCharTyped(char c, int caret)
@@ -304,7 +317,13 @@ namespace Ed.Eto
             if (CompletionProvider is null)
                 return;
             var caret = CaretIndex;
-            var items = await CompletionProvider(caret) ?? new List<CompletionItem>();
+            // The word typed before the caret is completed whole: the items are asked for at its
+            // start, filtered by it, and put in its place.
+            var text = Text;
+            var start = Math.Min(caret, text.Length);
+            while (start > 0 && (char.IsLetterOrDigit(text[start - 1]) || text[start - 1] == '_'))
+                start--;
+            var items = await CompletionProvider(start) ?? new List<CompletionItem>();
             await InvokeAsync(() =>
             {
                 if (items.Count == 0)
@@ -317,10 +336,13 @@ namespace Ed.Eto
                     _autocomplete = new AutocompleteWindow(() => { });
                     _autocomplete.SetWindowLocation(0, 0);
                     _autocomplete.Show();
+                    Ed.CountCompletionPopup();
                 }
                 _completionItems = items;
-                _completionStart = caret;
+                _completionStart = start;
                 _autocomplete.SetCompletionItems(items);
+                if (caret > start)
+                    UpdateCompletionFilter(caret);
                 CompletionsShown?.Invoke(this, EventArgs.Empty);
             });
         }
@@ -406,6 +428,7 @@ namespace Ed.Eto
                 {
                     _signatureHelp = new SignatureHelpWindow(() => { });
                     _signatureHelp.Show();
+                    Ed.CountSignaturePopup();
                 }
                 var position = OffsetToPosition(Text, caret);
                 _signatureHelp.SetSignatureHelpItems(items, (position.Line, position.Column));

@@ -57,6 +57,14 @@ namespace Tests
         ed.InsertText(c.ToString());
     }
 
+    /// <summary>Presses a key in the editor's text area; true when the editor handled it.</summary>
+    static bool Press(Ed.Eto.EdEditor ed, Keys keys)
+    {
+      var key = new KeyEventArgs(keys, KeyEventType.KeyDown);
+      typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(ed.Content, new object[] { key });
+      return key.Handled;
+    }
+
     static void WaitFor(Func<bool> condition)
     {
       var until = DateTime.Now.AddSeconds(20);
@@ -201,6 +209,40 @@ namespace Tests
       Assert.Contains(ed.SignatureHelpItems, s => s.parameters.Select(p => p.label).SequenceEqual(new[] { "int startIndex", "int length" }));
       Type(ed, "1,");
       Assert.Equal(1, ed.ActiveParameter);
+    }
+
+    [Fact]
+    public void CompletionAskedForInAWordCompletesThatWord()
+    {
+      m_registry.RunLine("ScriptEditor");
+      var ed = RCE.Editors.Single().NewCode("// #! csharp\nvar name = \"abc\";\nname.Subs").Control;
+      ed.CaretIndex = ed.Text.Length;
+
+      Assert.True(Press(ed, Keys.Control | Keys.Space));
+      WaitFor(() => ed.HasCompletions);
+      Assert.Contains(ed.CompletionItems, i => i.label == "Length");
+      Assert.Equal("Substring", ed.SelectedCompletionItem.label);
+
+      Press(ed, Keys.Enter);
+      Assert.EndsWith("\nname.Substring", ed.Text);
+    }
+
+    [Fact]
+    public void TabIndentsWithSpacesUntilToggledToTabs()
+    {
+      var path = Script("indent.py", "#! python 3\nif True:\n");
+      m_registry.RunLine("-ScriptEditor " + path);
+      var rce = RCE.Editors.Single();
+      var ed = rce.ActiveState.ActiveCode.Control;
+      ed.CaretIndex = ed.Text.Length;
+
+      Assert.True(Press(ed, Keys.Tab));
+      Assert.Equal("#! python 3\nif True:\n    ", ed.Text);
+
+      Assert.True(rce.Execute("editor.toggleWhitespaceIndents"));
+      Assert.False(rce.GetCommand("editor.toggleWhitespaceIndents").Highlighted);
+      // The key is left to the text area, which types a tab.
+      Assert.False(Press(ed, Keys.Tab));
     }
 
     [Fact]
