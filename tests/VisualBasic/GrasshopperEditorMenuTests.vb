@@ -314,6 +314,22 @@ Public Class GrasshopperEditorMenuTests
       GH_Document.EnableSolutions = True
     End Try
   End Sub
+  <Fact>
+  Public Sub RecomputeAfterAValueChangeRedrawsTheCanvas()
+    Dim ed As GH_DocumentEditor = Editor()
+    Dim p As IGH_Param() = NewChain(ed)
+    Dim drawn As Integer = 0
+    Dim count As GH_Canvas.CanvasPostPaintObjectsEventHandler = Sub(c) drawn += 1
+    AddHandler Canvas.CanvasPostPaintObjects, count
+    Try
+      DirectCast(p(0), Param_Number).PersistentData.Clear()
+      DirectCast(p(0), Param_Number).PersistentData.Append(New GH_Number(7))
+      Click(ed, "mnuRecompute")
+      Assert.NotEqual(0, drawn)
+    Finally
+      RemoveHandler Canvas.CanvasPostPaintObjects, count
+    End Try
+  End Sub
   ''' <summary>Presses and releases the left button on the canvas at a control point.</summary>
   Friend Shared Sub ClickCanvas(ByVal canvas As GH_Canvas, ByVal at As PointF)
     Dim args As New MouseEventArgs(MouseButtons.Left, 1, CInt(at.X), CInt(at.Y), 0)

@@ -1393,6 +1393,8 @@ Namespace Grasshopper.Kernel
       DestroyPreviewCaches()
       If m_raiseEvents Then RaiseEvent SolutionEnd(Me, New GH_SolutionEventArgs(Me, m_solutionSpan))
       If mode <> GH_SolutionMode.Silent Then RedrawPreviews(False)
+      ' The canvas showing this document is redrawn too, so it shows the objects as solved.
+      If mode <> GH_SolutionMode.Silent Then DocObjDisplayExpired(Nothing, New GH_DisplayExpiredEventArgs(True))
     End Sub
 
     ''' <summary>
