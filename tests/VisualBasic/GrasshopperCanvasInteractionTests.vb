@@ -129,4 +129,26 @@ Public Class GrasshopperCanvasInteractionTests
     Assert.InRange(added.Y + 0.5F * added.Height - at.Y, -1.5F, 1.5F)
   End Sub
 
+  <Fact>
+  Public Sub AComponentPlacedFromTheSearchBoxWhileTheSolverIsLockedIsDrawn()
+    Dim ed As GH_DocumentEditor = GrasshopperEditorMenuTests.Editor()
+    GrasshopperEditorMenuTests.NewChain(ed)
+    Dim canvas As GH_Canvas = GrasshopperEditorMenuTests.Canvas
+    Dim drawn As Integer = 0
+    Dim count As GH_Canvas.CanvasPostPaintObjectsEventHandler = Sub(c) drawn += 1
+    GH_Document.EnableSolutions = False
+    Try
+      Mouse(canvas, "OnMouseDoubleClick", New PointF(300, 250))
+      Dim query As TextBox = GrasshopperEditorMenuTests.ControlOf(Of TextBox)(Application.OpenForms.OfType(Of GH_PopupSearchDialog)().Single(), Function(t) True)
+      query.Text = "Addition"
+      AddHandler canvas.CanvasPostPaintObjects, count
+      GetType(Control).GetMethod("OnKeyDown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(query, {New KeyEventArgs(Keys.Enter)})
+      Assert.Single(canvas.Document.Objects, Function(o) o.Name = "Addition")
+      Assert.NotEqual(0, drawn)
+    Finally
+      RemoveHandler canvas.CanvasPostPaintObjects, count
+      GH_Document.EnableSolutions = True
+    End Try
+  End Sub
+
 End Class

@@ -75,6 +75,7 @@ Namespace Grasshopper.GUI
       Dim canvas As GH_Canvas = Instances.ActiveCanvas
       If canvas Is Nothing OrElse m_hits.SelectedIndex < 0 Then Return
       canvas.InstantiateNewObject(m_proxies(m_hits.SelectedIndex).CreateInstance(), canvas.Viewport.UnprojectPoint(canvas.PointToClient(BasePoint)), True)
+      canvas.Refresh()
     End Sub
   End Class
 End Namespace
