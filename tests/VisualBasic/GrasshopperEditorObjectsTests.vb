@@ -187,4 +187,22 @@ Public Class GrasshopperEditorObjectsTests
 
     Assert.Equal(output(swatch), output(Reopened(doc).Objects.OfType(Of GH_ColourSwatch)().Single()))
   End Sub
+  <Fact>
+  Public Sub APanelFedByAWireShowsTheWireOnTheCanvas()
+    Dim p As IGH_Param() = M.NewChain(M.Editor())
+    Dim panel As New GH_Panel()
+    panel.CreateAttributes()
+    panel.Attributes.Pivot = New PointF(p(2).Attributes.Bounds.Right + 120, p(2).Attributes.Bounds.Bottom + 30)
+    panel.AddSource(p(2))
+    M.Canvas.Document.AddObject(panel, True)
+    ' The middle of the wire, between the grips it joins, is drawn dark on the light canvas.
+    Dim a As PointF = p(2).Attributes.OutputGrip
+    Dim b As PointF = panel.Attributes.InputGrip
+    Dim mid As PointF = M.Canvas.Viewport.ProjectPoint(New PointF(0.5F * (a.X + b.X), 0.5F * (a.Y + b.Y)))
+    Using shown As New Bitmap(M.Canvas.ClientSize.Width, M.Canvas.ClientSize.Height)
+      M.Canvas.DrawToBitmap(shown, M.Canvas.ClientRectangle)
+      Assert.InRange(shown.GetPixel(CInt(mid.X), CInt(mid.Y)).GetBrightness(), 0.0F, 0.5F)
+    End Using
+  End Sub
+
 End Class

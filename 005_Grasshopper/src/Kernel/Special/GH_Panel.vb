@@ -230,6 +230,7 @@ Namespace Grasshopper.Kernel.Special
     End Function
 
     Protected Overrides Sub Render(canvas As GH_Canvas, graphics As Graphics, channel As GH_CanvasChannel)
+      If channel = GH_CanvasChannel.Wires Then RenderIncomingWires(canvas.Painter, Owner.Sources, Owner.WireDisplay)
       If channel <> GH_CanvasChannel.Objects Then Return
       If Not canvas.Viewport.IsVisible(Bounds, 10.0F) Then Return
 
