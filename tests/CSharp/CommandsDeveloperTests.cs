@@ -132,6 +132,19 @@ namespace Tests
     }
 
     [Fact]
+    public void AnEscTypedAheadCancelsTheSlowIntegration()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // Run interactively, the last integration runs until Esc is pressed.
+        var run = System.Threading.Tasks.Task.Run(() => s.Run("TestIntegrate1DCurve Esc"));
+        Assert.True(run.Wait(TimeSpan.FromSeconds(60)));
+        Assert.Matches(@"Esc cancel: canceled, \d+ integrand evaluations, .* result = NaN -> PASS", s.Text);
+        Assert.Contains("Command TestIntegrate1DCurve: Success", s.Text);
+      }
+    }
+
+    [Fact]
     public void CatenaryCommandsHangTheCurvesBetweenTheEnds()
     {
       using (var s = new CommandsTests.Session())
@@ -678,5 +691,29 @@ namespace Tests
         Assert.Equal(before + 100, count());
       }
     }
+    [Fact]
+    public void ScriptEditorNativePopupsSwitchesAreSetFromThePrompt()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        try
+        {
+          s.Run("TestScriptEditorNativePopups CsPopups=Monaco Signature=Below Statistics \"\"");
+          Assert.Contains("Command TestScriptEditorNativePopups: Success", s.Text);
+          Assert.Contains("Native popups opened:", s.Text);
+          Assert.False(Ed.Eto.Ed.NativePopupsCSharp);
+          Assert.False(Rhino.Runtime.Code.RhinoCode.DetailedEditorDocsCSharp);
+          Assert.True(Ed.Eto.Ed.NativePopupsSignatureBelow);
+          Assert.True(Ed.Eto.Ed.NativePopupsPython);
+          Assert.Contains("C# popups: monaco, signature help: below the line", s.Text);
+        }
+        finally
+        {
+          Ed.Eto.Ed.NativePopupsCSharp = true;
+          Ed.Eto.Ed.NativePopupsSignatureBelow = false;
+        }
+      }
+    }
+
   }
 }
