@@ -198,7 +198,12 @@ Public Class GrasshopperEditorObjectsTests
     ' The middle of the wire, between the grips it joins, is drawn dark on the light canvas.
     Dim a As PointF = p(2).Attributes.OutputGrip
     Dim b As PointF = panel.Attributes.InputGrip
-    Dim mid As PointF = M.Canvas.Viewport.ProjectPoint(New PointF(0.5F * (a.X + b.X), 0.5F * (a.Y + b.Y)))
+    Dim middle As New PointF(0.5F * (a.X + b.X), 0.5F * (a.Y + b.Y))
+    ' Earlier tests move and zoom the view: the wire's middle is brought into view at the natural zoom.
+    M.Canvas.Viewport.Zoom = 1
+    M.Canvas.Viewport.MidPoint = middle
+    M.Canvas.Refresh()
+    Dim mid As PointF = M.Canvas.Viewport.ProjectPoint(middle)
     Using shown As New Bitmap(M.Canvas.ClientSize.Width, M.Canvas.ClientSize.Height)
       M.Canvas.DrawToBitmap(shown, M.Canvas.ClientRectangle)
       Assert.InRange(shown.GetPixel(CInt(mid.X), CInt(mid.Y)).GetBrightness(), 0.0F, 0.5F)
