@@ -228,7 +228,12 @@ Public Class GalapagosComponentsTests
     genes.AddGene(m.Slider)
     genes.PhenoType = m.Fitness
     Dim solver As New Annealing.GP_Solver(m.Galapagos.Settings, AddressOf genes.ComputeFitness, Function() False)
-    solver.RunTrack(genes.CreateGenome())
+    ' Three tracks, as the editor runs one after another until stopped: a single track now and
+    ' then cools down off the minimum.
+    Dim adam As GP_Genome = genes.CreateGenome()
+    solver.RunTrack(adam)
+    solver.RunTrack(Annealing.GP_Solver.RandomGenome(adam))
+    solver.RunTrack(Annealing.GP_Solver.RandomGenome(adam))
     genes.ComputeFitness(solver.FittestGenome)
     Assert.InRange(CDbl(m.Slider.CurrentValue), 2.5, 3.5)
   End Sub
