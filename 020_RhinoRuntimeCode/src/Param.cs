@@ -25,6 +25,11 @@ namespace Rhino.Runtime.Code
     public string Description { get; set; } = string.Empty;
 
     /// <summary>
+    /// Whether the script gets the parameter as a name it does not declare itself.
+    /// </summary>
+    public bool AutoDeclare { get; set; }
+
+    /// <summary>
     /// Changes with the name, the value type or strictness.
     /// </summary>
     public string Signature => StorageCharData.ComputeSignature($"{Name}:{ValueType.Signature}:{IsStrict}");

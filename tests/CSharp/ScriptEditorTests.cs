@@ -58,10 +58,13 @@ namespace Tests
     }
 
     /// <summary>Presses a key in the editor's text area; true when the editor handled it.</summary>
-    static bool Press(Ed.Eto.EdEditor ed, Keys keys)
+    static bool Press(Ed.Eto.EdEditor ed, Keys keys) => Press(ed.Content, keys);
+
+    /// <summary>Presses a key in a control or window; true when it handled it.</summary>
+    static bool Press(Control control, Keys keys)
     {
       var key = new KeyEventArgs(keys, KeyEventType.KeyDown);
-      typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(ed.Content, new object[] { key });
+      typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(control, new object[] { key });
       return key.Handled;
     }
 
@@ -225,6 +228,30 @@ namespace Tests
 
       Press(ed, Keys.Enter);
       Assert.EndsWith("\nname.Substring", ed.Text);
+    }
+
+    [Fact]
+    public void PythonCompletionListsTheMembersOfAnImportedModule()
+    {
+      var path = Script("root.py", "#! python 3\nimport math\nprint(math.");
+      m_registry.RunLine("-ScriptEditor " + path);
+      var rce = RCE.Editors.Single();
+      var ed = rce.ActiveState.ActiveCode.Control;
+      ed.CaretIndex = ed.Text.Length;
+
+      Assert.True(Press(ed, Keys.Control | Keys.Space));
+      WaitFor(() => ed.HasCompletions);
+      Assert.Contains(ed.CompletionItems, i => i.label == "sqrt" && i.kind == "Function");
+      Assert.Contains(ed.CompletionItems, i => i.label == "pi" && i.kind == "Variable");
+
+      Type(ed, "sqr");
+      Press(ed, Keys.Enter);
+      Type(ed, "(16))");
+      Assert.EndsWith("\nprint(math.sqrt(16))", ed.Text);
+
+      Assert.True(Press(rce.Window, Keys.F5));
+      Assert.Equal("4.0", rce.Console.Output.Trim());
+      Assert.Empty(rce.Console.Problems);
     }
 
     [Fact]

@@ -91,7 +91,7 @@ namespace Rhino.Runtime.Code.Languages
       completions = null;
       // A null evaluated value gives no member list, so the caller can fall back.
       if (TryCreateEvaluateSource(text, position, out string token, out var src)
-        && TryEvaluate<object>(request, code, src, token, out var value) && value is object)
+        && TryEvaluate<object>(request, code, src, token, out object value) && value is object)
       {
         completions = CompleteMembers(request, code, value);
         return true;

@@ -35,6 +35,7 @@ namespace Rhino.Runtime.Code.Languages.Python
     {
       LibraryPath = libraryPath;
       m_id = new LanguageIdentity("Python 3", "mcneel.pythonnet.python", version);
+      Support = new Python3Support(this);
     }
 
     /// <summary>
@@ -125,6 +126,7 @@ namespace Rhino.Runtime.Code.Languages.Python
 
     public override LanguageIdentity Id => m_id;
     public override IEnvirons Environs => PythonEnvirons.User;
+    public override ISupport Support { get; }
     public override IEnumerable<ILanguageSpecifier> Specifiers => s_specifiers;
     public override Python3Code CreateCode() => new Python3Code(this);
     public override LanguageStoredLibrary CreateLibrary(Uri uri) => LanguageStoredLibrary.Empty;
