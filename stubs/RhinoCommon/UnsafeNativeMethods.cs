@@ -496,8 +496,8 @@ internal static partial class UnsafeNativeMethods
 
   /// <summary>
   /// The host's insert run on the arguments (the Insert dialog's choices, or its defaults when
-  /// scripted, where the block name is asked first): asks for the insertion point, scale and
-  /// rotation the arguments leave to a prompt, then adds the block instance (with its attribute
+  /// scripted, where the block name is asked first; a model file to insert from becomes a new block of its objects): asks
+  /// for the insertion point, scale and rotation the arguments leave to a prompt, then adds the block instance (with its attribute
   /// values as user text), or copies of the block's objects (grouped for objects in a group; the
   /// modes are 0 block, 1 objects in a group, 2 objects). Answers a command result.
   /// </summary>
@@ -516,10 +516,23 @@ internal static partial class UnsafeNativeMethods
     }
     var idef = a.BlockId != Guid.Empty ? doc.InstanceDefinitions.Find(a.BlockId, true) : null;
     idef = idef ?? doc.InstanceDefinitions.Find(blockName ?? string.Empty);
+    a.Bools.TryGetValue(InsertCommandArgsBoolConsts.InsertSourceArchive, out var fromFile);
+    a.Strings.TryGetValue(InsertCommandArgsStringConsts.SourceArchive, out var file);
+    var fileObjects = new List<Rhino.Geometry.GeometryBase>();
+    var fileAttributes = new List<Rhino.DocObjects.ObjectAttributes>();
+    if ((idef == null || idef.IsDeleted) && fromFile && doc.ReadModelObjects(file, fileObjects, fileAttributes))
+    {
+      // A model file becomes a block of the file's objects, named and described as the arguments say.
+      a.Strings.TryGetValue(InsertCommandArgsStringConsts.BlockDescription, out var description);
+      a.Strings.TryGetValue(InsertCommandArgsStringConsts.Url, out var url);
+      a.Strings.TryGetValue(InsertCommandArgsStringConsts.UrlDescription, out var urlDescription);
+      a.Ints.TryGetValue(InsertCommandArgsIntConsts.UpdateType, out var updateType);
+      int index = doc.InstanceDefinitions.Add(blockName, description, url, urlDescription, Rhino.Geometry.Point3d.Origin, fileObjects, fileAttributes, true);
+      doc.InstanceDefinitions.ModifySourceArchive(index, Rhino.FileIO.FileReference.CreateFromFullPath(file), (Rhino.DocObjects.InstanceDefinitionUpdateType)updateType, true);
+      idef = doc.InstanceDefinitions.FindIndex(index);
+    }
     if (idef == null || idef.IsDeleted)
     {
-      a.Bools.TryGetValue(InsertCommandArgsBoolConsts.InsertSourceArchive, out var fromFile);
-      a.Strings.TryGetValue(InsertCommandArgsStringConsts.SourceArchive, out var file);
       Rhino.RhinoApp.WriteLine(fromFile ? string.Format("Unable to read \"{0}\".", file) : string.Format("Block \"{0}\" not found.", blockName));
       return (int)Rhino.Commands.Result.Failure;
     }

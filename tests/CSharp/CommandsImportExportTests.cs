@@ -97,6 +97,44 @@ namespace Tests
     }
 
     [Fact]
+    public void InsertFileBringsAnExportedModelInAsABlockAtThePickedPoint()
+    {
+      var folder = NewFolder();
+      try
+      {
+        var path = Path.Combine(folder, "part.3dm");
+        using (var s = new CommandsTests.Session())
+        {
+          s.Run("Point 1,2,3");
+          s.Run("Export " + path);
+        }
+        using (var s = new CommandsTests.Session())
+        {
+          // OK in the Insert dialog, inserting as a block at a point picked on the command line.
+          EventHandler<Eto.Headless.ShowingEventArgs> ok = (o, e) =>
+          {
+            if (!(e.Widget is Rhino.UI.Forms.CommandDialog dialog)) return;
+            var model = dialog.DataContext;
+            var insertAs = model.GetType().GetProperty("InsertAs");
+            insertAs.SetValue(model, Enum.Parse(insertAs.PropertyType, "Block"));
+            model.GetType().GetProperty("PromptInsertionPoint").SetValue(model, true);
+            dialog.OkButton.PerformClick();
+          };
+          Eto.Headless.HeadlessPlatform.Showing += ok;
+          try { s.Run("-InsertFile " + path + " 5,0,0"); }
+          finally { Eto.Headless.HeadlessPlatform.Showing -= ok; }
+          Assert.Contains("Command InsertFile: Success", s.Text);
+          var instance = Assert.IsType<InstanceObject>(Assert.Single(s.Doc.Objects));
+          Assert.Equal(new Point3d(5, 0, 0), instance.InsertionPoint);
+          Assert.Equal("part", instance.InstanceDefinition.Name);
+          var point = Assert.IsType<Rhino.Geometry.Point>(Assert.Single(instance.InstanceDefinition.GetObjects()).Geometry);
+          Assert.Equal(new Point3d(1, 2, 3), point.Location);
+        }
+      }
+      finally { Directory.Delete(folder, true); }
+    }
+
+    [Fact]
     public void ExportObjZUpWritesTheModelZAxisAsTheFileYAxis()
     {
       var folder = NewFolder();

@@ -145,16 +145,10 @@ namespace Rhino
       var extension = System.IO.Path.GetExtension(filePath ?? string.Empty);
       if (string.Equals(extension, ".3dm", System.StringComparison.OrdinalIgnoreCase))
       {
-        var file = FileIO.File3dm.Read(filePath);
-        if (file == null) return false;
-        var layers = new System.Collections.Generic.List<int>();
-        foreach (var layer in file.AllLayers) layers.Add(Layers.FindName(layer.Name)?.Index ?? Layers.Add(layer.Name, layer.Color));
-        foreach (var item in file.Objects)
-        {
-          var read = item.Attributes?.Duplicate() ?? CreateDefaultAttributes();
-          read.LayerIndex = read.LayerIndex >= 0 && read.LayerIndex < layers.Count ? layers[read.LayerIndex] : Layers.CurrentLayerIndex;
-          Objects.Add(item.Geometry.Duplicate(), read);
-        }
+        var geometry = new System.Collections.Generic.List<Geometry.GeometryBase>();
+        var read = new System.Collections.Generic.List<DocObjects.ObjectAttributes>();
+        if (!ReadModelObjects(filePath, geometry, read)) return false;
+        for (int i = 0; i < geometry.Count; i++) Objects.Add(geometry[i], read[i]);
         return true;
       }
       if (!string.Equals(extension, ".stl", System.StringComparison.OrdinalIgnoreCase))
@@ -168,6 +162,23 @@ namespace Rhino
       var attributes = CreateDefaultAttributes();
       if (Option("UseFileNameAsObjectName", false)) attributes.Name = System.IO.Path.GetFileNameWithoutExtension(filePath);
       foreach (var mesh in meshes) Objects.AddMesh(mesh, attributes);
+      return true;
+    }
+    /// <summary>A model file's objects and their attributes, read through the stand-in's model-file reader; the file's layers
+    /// are matched by name to the document's (added when missing). False when the file is no model file.</summary>
+    internal bool ReadModelObjects(string filePath, System.Collections.Generic.List<Geometry.GeometryBase> geometry, System.Collections.Generic.List<DocObjects.ObjectAttributes> attributes)
+    {
+      var file = FileIO.File3dm.Read(filePath);
+      if (file == null) return false;
+      var layers = new System.Collections.Generic.List<int>();
+      foreach (var layer in file.AllLayers) layers.Add(Layers.FindName(layer.Name)?.Index ?? Layers.Add(layer.Name, layer.Color));
+      foreach (var item in file.Objects)
+      {
+        var read = item.Attributes?.Duplicate() ?? CreateDefaultAttributes();
+        read.LayerIndex = read.LayerIndex >= 0 && read.LayerIndex < layers.Count ? layers[read.LayerIndex] : Layers.CurrentLayerIndex;
+        geometry.Add(item.Geometry.Duplicate());
+        attributes.Add(read);
+      }
       return true;
     }
     /// <summary>Writes the model as a model file: through the export plug-in that offers the extension, else through the stand-in's own model-file writer.</summary>
