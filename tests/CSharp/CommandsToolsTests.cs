@@ -302,6 +302,24 @@ namespace Tests
     }
 
     [Fact]
+    public void ExtractMeshFacesByEdgeLengthOfEveryFaceLeavesTheMeshAsItWas()
+    {
+      using (var s = new CommandsTests.Session())
+      using (new KeptSettings("ExtractMeshFacesByEdgeLength"))
+      {
+        // One unit quad, all of whose edges are longer than the length: the extraction is declined.
+        var mesh = new Mesh();
+        mesh.Vertices.Add(0, 0, 0); mesh.Vertices.Add(1, 0, 0); mesh.Vertices.Add(1, 1, 0); mesh.Vertices.Add(0, 1, 0);
+        mesh.Faces.AddFace(0, 1, 2, 3);
+        var id = s.Doc.Objects.AddMesh(mesh);
+        s.Run("-ExtractMeshFacesByEdgeLength " + id + " SelectFaces=LongerThanEdgeLength EdgeLength=0.5 \"\"");
+        var kept = Assert.IsType<MeshObject>(Assert.Single(s.Doc.Objects)).MeshGeometry;
+        Assert.Equal(4, kept.Vertices.Count);
+        Assert.Equal(1, kept.Faces.Count);
+      }
+    }
+
+    [Fact]
     public void QuadrangulateMeshJoinsTrianglePairsOnlyWithinThePlanarityAngle()
     {
       using (var s = new CommandsTests.Session())

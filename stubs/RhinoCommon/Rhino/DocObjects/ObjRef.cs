@@ -19,12 +19,12 @@ namespace Rhino.DocObjects
     public ObjRef(RhinoDoc doc, Guid id, ComponentIndex componentIndex) : this(doc, id)
     {
       m_component = componentIndex;
-      m_piece = PieceOf(m_object, componentIndex);
+      m_piece = PieceOf(m_object?.Geometry, componentIndex);
     }
     /// <summary>The edge or face of a brep object at the component index; null for other components.</summary>
-    static GeometryBase PieceOf(RhinoObject obj, ComponentIndex componentIndex)
+    static GeometryBase PieceOf(GeometryBase geometry, ComponentIndex componentIndex)
     {
-      if (!(obj?.Geometry is Brep brep) || componentIndex.Index < 0) return null;
+      if (!(geometry is Brep brep) || componentIndex.Index < 0) return null;
       if (componentIndex.ComponentIndexType == ComponentIndexType.BrepEdge && componentIndex.Index < brep.Edges.Count) return brep.Edges[componentIndex.Index];
       if (componentIndex.ComponentIndexType == ComponentIndexType.BrepFace && componentIndex.Index < brep.Faces.Count) return brep.Faces[componentIndex.Index];
       return null;
@@ -45,17 +45,18 @@ namespace Rhino.DocObjects
     public ObjectType GeometryType => Geometry()?.ObjectType ?? ObjectType.None;
     public Point3d SelectionPoint() { return m_point; }
 
-    /// <summary>The piece referenced (taken again from the object that replaced the one picked), or the object's geometry.</summary>
+    /// <summary>The piece referenced (taken from the object that replaced the one picked), or the object's geometry: a copy
+    /// of the document's, so the caller changes the document only by replacing or adding.</summary>
     public GeometryBase Geometry()
     {
-      var obj = Object();
-      if (m_piece == null || ReferenceEquals(obj, m_object)) return m_piece ?? obj?.Geometry;
-      return PieceOf(obj, m_component) ?? m_piece;
+      var copy = Object()?.Geometry?.Duplicate();
+      if (m_piece == null) return copy;
+      return PieceOf(copy, m_component) ?? m_piece;
     }
     public Curve Curve() { return Geometry() as Curve; }
     public BrepEdge Edge() { return Geometry() as BrepEdge; }
     /// <summary>The face referenced; for a brep of one face, that face.</summary>
-    public BrepFace Face() { return Geometry() as BrepFace ?? (Geometry() is Brep b && b.Faces.Count == 1 ? b.Faces[0] : null); }
+    public BrepFace Face() { var g = Geometry(); return g as BrepFace ?? (g is Brep b && b.Faces.Count == 1 ? b.Faces[0] : null); }
     public Point Point() { return Geometry() as Point; }
     public PointCloud PointCloud() { return Geometry() as PointCloud; }
     public TextDot TextDot() { return Geometry() as TextDot; }
@@ -63,13 +64,13 @@ namespace Rhino.DocObjects
     public Geometry.TextEntity TextEntity() { return Geometry() as Geometry.TextEntity; }
     public Geometry.SubD SubD() { return Geometry() as Geometry.SubD; }
     /// <summary>The SubD face referenced; null when the reference is not to a SubD face.</summary>
-    public Geometry.SubDFace SubDFace() { return m_component.ComponentIndexType == ComponentIndexType.SubdFace && m_object?.Geometry is Geometry.SubD subd ? subd.Faces.Find((uint)m_component.Index + 1) : null; }
+    public Geometry.SubDFace SubDFace() { return m_component.ComponentIndexType == ComponentIndexType.SubdFace && m_object?.Geometry?.Duplicate() is Geometry.SubD subd ? subd.Faces.Find((uint)m_component.Index + 1) : null; }
     public Geometry.Hatch Hatch() { return Geometry() as Geometry.Hatch; }
     public Geometry.Light Light() { return Geometry() as Geometry.Light; }
     public Geometry.ClippingPlaneSurface ClippingPlaneSurface() { return Geometry() as Geometry.ClippingPlaneSurface; }
     public Geometry.Surface Surface() { return Geometry() as Geometry.Surface ?? Face(); }
     public Geometry.Extrusion Extrusion() { return Geometry() as Geometry.Extrusion; }
-    public Brep Brep() { return (Object()?.Geometry as Brep) ?? (Geometry() as Brep) ?? (Geometry() as Geometry.Surface)?.ToBrep(); }
+    public Brep Brep() { var g = Object()?.Geometry is Brep b ? b.DuplicateBrep() : Geometry(); return g as Brep ?? (g as Geometry.Surface)?.ToBrep(); }
     /// <summary>The surface picked (a brep's first face for a brep) and the parameters closest to the pick point (the middle of its domain when the pick has no point).</summary>
     public Geometry.Surface SurfaceParameter(out double u, out double v)
     {

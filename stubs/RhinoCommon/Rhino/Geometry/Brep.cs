@@ -268,7 +268,16 @@ namespace Rhino.Geometry
     {
       foreach (var f in m_faces) for (int i = 0; i < f.Count; i++) f[i] = xform * f[i];
     }
-    internal override GeometryBase DuplicateShallowCopy() { return new Brep(m_faces) { m_face_material_channels = new Dictionary<int, int>(m_face_material_channels) }; }
+    /// <summary>A copy with the faces' surfaces, orientation, colours, material channels and holes.</summary>
+    internal override GeometryBase DuplicateShallowCopy()
+    {
+      return new Brep(m_faces)
+      {
+        m_surfaces = new List<Surface>(m_surfaces), m_face_surfaces = new Dictionary<int, Surface>(m_face_surfaces), m_reversed_faces = new HashSet<int>(m_reversed_faces),
+        m_face_colors = new Dictionary<int, System.Drawing.Color>(m_face_colors), m_face_material_channels = new Dictionary<int, int>(m_face_material_channels),
+        m_face_holes = m_face_holes == null ? null : new Dictionary<int, (List<Point3d> Outer, List<List<Point3d>> Holes)>(m_face_holes)
+      };
+    }
     public Brep DuplicateBrep() { return (Brep)Duplicate(); }
     public void Flip() { foreach (var f in m_faces) f.Reverse(); }
     public void Append(Brep other) { if (other != null) foreach (var f in other.m_faces) m_faces.Add(f.ToList()); }
