@@ -44,7 +44,11 @@ namespace RhinoCodePlatform.Projects
       if (!m_packed)
         return base.CreateCode();
 
-      if (!RhinoCode.Languages.TryResolveLanguage(LanguageSpec, out var language))
+      // The language is found as for the script's storage: from its text and name, unless pinned.
+      var spec = LanguageSpec;
+      if (!m_hasSpec && RhinoCode.Languages.TryQuerySpec(this, out var querySpec))
+        spec = querySpec;
+      if (!RhinoCode.Languages.TryResolveLanguage(spec, out var language))
         throw new LanguageMissingException(this);
       var code = language.CreateCode(Id, Text);
       code.StorageTitlePrevails = false;

@@ -1,2 +1,3 @@
 // #! csharp
-Rhino.RhinoDoc.ActiveDoc.Objects.AddPoint(1, 2, 3);
+Rhino.Input.RhinoGet.GetPoint("Point", false, out var point);
+Rhino.RhinoDoc.ActiveDoc.Objects.AddPoint(point);

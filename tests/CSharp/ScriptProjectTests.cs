@@ -4,7 +4,6 @@ using System.Linq;
 using System.Reflection;
 using Rhino.Runtime.Code;
 using Rhino.Runtime.Code.Execution;
-using Rhino.Runtime.Code.Serialization.Json;
 using RhinoCodePlatform.Projects;
 using RhinoCodePlatform.Projects.Plugin;
 using RhinoCodePlatform.Rhino3D;
@@ -27,24 +26,23 @@ namespace Tests
       EtoPlatform.Start();
       new Host.CommandRegistry().LoadAssembly(typeof(Rhino3DPlugIn).Assembly, TextWriter.Null);
       var dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-project-" + Guid.NewGuid().ToString("N"))).FullName;
-      File.WriteAllText(Path.Combine(dir, "AddPoint.cs"), "// #! csharp\nRhino.RhinoDoc.ActiveDoc.Objects.AddPoint(1, 2, 3);\n");
-      File.WriteAllText(Path.Combine(dir, "AddLine.py"), "#! python 3\nimport Rhino\nRhino.RhinoDoc.ActiveDoc.Objects.AddLine(Rhino.Geometry.Point3d(0, 0, 0), Rhino.Geometry.Point3d(4, 0, 0))\n");
-      var target = Rhino3DProject.CreateBuildTarget(8);
-      var settings = new Rhino3DProjectSettings(target) { BuildPath = new Uri(Path.Combine(dir, "build") + "/") };
-      var project = new Rhino3DProject(new Rhino.Runtime.Code.Platform.Host("Rhino3D", new Version(8, 11)), Guid.NewGuid(), settings);
-      project.Identity.Name = "Points";
-      project.Add(new Rhino3DCommand(Rhino3DCommandKind.Normal, new Uri(Path.Combine(dir, "AddPoint.cs"))));
-      project.Add(new Rhino3DCommand(Rhino3DCommandKind.Normal, new Uri(Path.Combine(dir, "AddLine.py"))));
+      // The scripts ask for what they draw; the project file's entries name no language: each
+      // script tells its own.
+      File.WriteAllText(Path.Combine(dir, "AddPoint.cs"), "// #! csharp\nRhino.Input.RhinoGet.GetPoint(\"Point\", false, out var point);\nRhino.RhinoDoc.ActiveDoc.Objects.AddPoint(point);\n");
+      File.WriteAllText(Path.Combine(dir, "AddLine.py"), "#! python 3\nimport Rhino\nrc, length = Rhino.Input.RhinoGet.GetNumber('Length', False, 0.0)\n"
+        + "doc.Objects.AddLine(Rhino.Geometry.Point3d(0, 0, 0), Rhino.Geometry.Point3d(length, 0, 0))\n");
+      var file = Path.Combine(dir, "Points.rhproj");
+      File.WriteAllText(file, "{ \"host\": { \"name\": \"Rhino3D\", \"version\": \"8.11\", \"os\": \"linux\", \"arch\": \"x64\" }, \"id\": \"" + Guid.NewGuid() + "\", \"identity\": { \"name\": \"Points\", \"version\": \"0.1.0\" },"
+        + " \"settings\": { \"packageBuild\": { \"host\": { \"name\": \"Rhino3D\", \"version\": \"8.*\" }, \"title\": \"Rhino3D (8.*)\", \"slug\": \"rh8\" } }, \"codes\": ["
+        + " { \"codeType\": \"RhinoCodePlatform.Projects.Rhino3DCommand\", \"id\": \"" + Guid.NewGuid() + "\", \"title\": \"AddPoint\", \"uri\": \"AddPoint.cs\" },"
+        + " { \"codeType\": \"RhinoCodePlatform.Projects.Rhino3DCommand\", \"id\": \"" + Guid.NewGuid() + "\", \"title\": \"AddLine\", \"uri\": \"AddLine.py\" } ] }");
+      var project = (Rhino3DProject)RhinoCode.ProjectServers.CreateProject(new Uri(file));
+      Assert.Equal(new[] { "AddPoint", "AddLine" }, project.GetCommands().Select(c => c.CommandName));
 
-      // The project as its file holds it.
-      var read = JsonStream.Read<Rhino3DProject>(JsonStream.Write(project));
-      Assert.Equal(project.Id, read.Id);
-      Assert.Equal(new[] { "AddPoint", "AddLine" }, read.GetCommands().Select(c => c.CommandName));
+      project.Package(project.Host, project.Settings.PackageBuild, new Progress<ProgressReport>());
 
-      read.Package(read.Host, target, new Progress<ProgressReport>());
-
-      string buildPath = Path.Combine(dir, "build", target.Slug);
-      Assert.True(File.Exists(Path.Combine(buildPath, "points-" + project.Identity.Version + "-" + target.Slug + ".yak")));
+      string buildPath = Path.Combine(dir, "build", "rh8");
+      Assert.True(File.Exists(Path.Combine(buildPath, "points-0.1.0-rh8.yak")));
       // The plug-in carries its scripts: it runs without the project's files. The host loads it from its
       // plug-in folder, though it reaches the host's API only through its base classes.
       File.Delete(Path.Combine(dir, "AddPoint.cs"));
@@ -55,9 +53,10 @@ namespace Tests
       registry.LoadFolder(folder, TextWriter.Null);
       var objects = Rhino.RhinoDoc.ActiveDoc.Objects;
       int count = objects.Count;
-      Assert.Equal("Success", registry.RunCommand("AddPoint"));
-      Assert.Equal("Success", registry.RunCommand("AddLine"));
+      registry.RunLine("AddPoint 1,2,3");
+      registry.RunLine("AddLine 4");
       Assert.Equal(count + 2, objects.Count);
+      Assert.Equal(new Rhino.Geometry.Point3d(1, 2, 3), objects.OfType<Rhino.DocObjects.PointObject>().Last().PointGeometry.Location);
       Assert.Equal(4.0, objects.OfType<Rhino.DocObjects.CurveObject>().Last().CurveGeometry.GetLength(), 9);
     }
 
