@@ -126,14 +126,25 @@ Public Class MathScriptComponentsTests
   End Sub
 
   <Fact>
-  Public Sub VBScriptWithoutItsCompilerReportsTheFailure()
-    ' This platform has no VB.NET compiler (vbnc): compiling the script fails, the solution
-    ' reports the failure on the component and A stays empty.
+  Public Sub VBScriptOfASavedDocumentOpenedInTheEditorCompilesAndReportsItsSyntaxErrors()
     Dim document As New GH_Document() With {.Enabled = True}
-    Dim script As IGH_Component = Place(VBScript, document, New GH_Number(1), New GH_Number(2))
-    EditSource(script, "A = x + y")
-    document.NewSolution(False)
-    Assert.Contains(script.RuntimeMessages(GH_RuntimeMessageLevel.Error), Function(e) e.StartsWith("Solution exception:") AndAlso e.Contains("vbnc"))
-    Assert.Empty(Values(script, 1))
+    Dim script As IGH_Component = Place(VBScript, document, New GH_Number(6), New GH_Number(7))
+    EditSource(script, "A = x * y")
+    Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "vbscript_" & Guid.NewGuid().ToString("N") & ".gh")
+    Try
+      Assert.True(New GH_DocumentIO(document).Save(file))
+      GrasshopperEditorMenuTests.Editor()
+      Assert.True(GrasshopperPluginTests.Registry.RunLine("-Grasshopper Document Open " & file))
+      Dim opened As IGH_Component = DirectCast(GrasshopperEditorMenuTests.Canvas.Document.FindObject(script.InstanceGuid, True), IGH_Component)
+      Assert.Empty(opened.RuntimeMessages(GH_RuntimeMessageLevel.Error))
+      Assert.Equal(New Object() {42.0}, Values(opened, 1).ToArray())
+      ' A line that does not parse is reported on the component with the compiler's message.
+      EditSource(opened, "A = x *")
+      opened.OnPingDocument().NewSolution(False)
+      Assert.Contains(opened.RuntimeMessages(GH_RuntimeMessageLevel.Error), Function(e) e.StartsWith("Error: Expression expected."))
+      Assert.Empty(Values(opened, 1))
+    Finally
+      IO.File.Delete(file)
+    End Try
   End Sub
 End Class
