@@ -135,6 +135,38 @@ namespace Tests
     }
 
     [Fact]
+    public void GeometricToleranceOpensItsDialogAndPlacesTheFilledFrameInTheToleranceStyle()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        string title = null;
+        EventHandler<Eto.Headless.ShowingEventArgs> fill = (sender, e) =>
+        {
+          if (!(e.Widget is Rhino.UI.Forms.CommandDialog dialog)) return;
+          title = dialog.Title;
+          var boxes = dialog.Children.OfType<Eto.Forms.TextBox>().ToList();
+          boxes.First(b => b.ToolTip == "Tolerance value").Text = "0.5";
+          boxes.First(b => b.ToolTip == "Datum reference value").Text = "A";
+          dialog.OkButton.PerformClick();
+        };
+        Eto.Headless.HeadlessPlatform.Showing += fill;
+        try { s.Run("GeometricTolerance 5,5,0"); }
+        finally { Eto.Headless.HeadlessPlatform.Showing -= fill; }
+
+        Assert.Equal("Geometric Tolerance", title);
+        Assert.Contains("Command GeometricTolerance: Success", s.Text);
+        var text = s.Doc.Objects.OfType<TextObject>().Single();
+        Assert.True(text.IsGeometricTolerance);
+        // the frame in the symbol font's codes: braces box it, a bar parts the cells, the underline codes mark the values
+        Assert.Equal("{0`.\\5`|A_}", text.TextGeometry.PlainText);
+        Assert.Equal(new Point3d(5, 5, 0), text.TextGeometry.Plane.Origin);
+        var style = s.Doc.DimStyles.FindId(text.TextGeometry.DimensionStyleId);
+        Assert.Equal("Geometric Tolerance", style.Name);
+        Assert.True(style.Font.IsGeometricToleranceFont);
+      }
+    }
+
+    [Fact]
     public void ScriptedTextAddsTheTypedLinesAtThePickedPoint()
     {
       using (var s = new CommandsTests.Session())

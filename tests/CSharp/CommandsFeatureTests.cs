@@ -119,22 +119,6 @@ namespace Tests
       }
     }
 
-    [Fact]
-    public void GeometricToleranceRefusesWithoutItsSymbolFont()
-    {
-      using (var s = new CommandsTests.Session())
-      {
-        // The symbol font is not installed here: the command says so before any dialog opens.
-        int shown = 0;
-        EventHandler<ShowingEventArgs> count = (sender, e) => shown++;
-        HeadlessPlatform.Showing += count;
-        try { s.Run("GeometricTolerance"); }
-        finally { HeadlessPlatform.Showing -= count; }
-        Assert.Contains("Geometric tolerance font missing.", s.Text);
-        Assert.Equal(0, shown);
-        Assert.Empty(s.Doc.Objects);
-      }
-    }
     static Guid AddTaggedBlock(RhinoDoc doc)
     {
       int index = doc.InstanceDefinitions.Add("Unit", "", Point3d.Origin, new GeometryBase[] { new Point(Point3d.Origin) });

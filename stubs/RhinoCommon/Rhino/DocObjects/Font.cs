@@ -1,4 +1,5 @@
-// Stand-in for the CAD host's font: a face name, checked against the fonts installed here.
+// Stand-in for the CAD host's font: a face name, checked against the fonts installed here and the
+// fonts the host ships itself (drawn with a substitute face).
 using System;
 using System.Linq;
 
@@ -48,7 +49,10 @@ namespace Rhino.DocObjects
       get { var n = FamilyName ?? string.Empty; return n.IndexOf("Symbol", StringComparison.OrdinalIgnoreCase) >= 0 || n.IndexOf("Wingdings", StringComparison.OrdinalIgnoreCase) >= 0 || n.IndexOf("Webdings", StringComparison.OrdinalIgnoreCase) >= 0; }
     }
 
-    /// <summary>The fonts installed here: each family in its regular face, and bold/italic faces where the family has them.</summary>
+    /// <summary>The fonts the host ships itself: its geometric tolerance symbol font.</summary>
+    static readonly string[] s_host_fonts = { "Y14.5-2018" };
+
+    /// <summary>The fonts installed here: each family in its regular face, and bold/italic faces where the family has them; then the host's own fonts.</summary>
     public static Font[] InstalledFonts()
     {
       var list = new System.Collections.Generic.List<Font>();
@@ -59,6 +63,7 @@ namespace Rhino.DocObjects
           if (family.IsStyleAvailable(System.Drawing.FontStyle.Bold)) list.Add(new Font(family.Name, FontWeight.Bold, FontStyle.Upright, false, false));
           if (family.IsStyleAvailable(System.Drawing.FontStyle.Italic)) list.Add(new Font(family.Name, FontWeight.Normal, FontStyle.Italic, false, false));
         }
+      list.AddRange(s_host_fonts.Select(n => new Font(n)));
       return list.ToArray();
     }
     /// <summary>The installed fonts by family: each family's regular, bold, italic and bold italic faces.</summary>
@@ -102,6 +107,7 @@ namespace Rhino.DocObjects
     {
       get
       {
+        if (s_host_fonts.Any(n => string.Equals(n, FamilyName, StringComparison.OrdinalIgnoreCase))) return true;
         using (var fonts = new System.Drawing.Text.InstalledFontCollection())
           return fonts.Families.Any(f => string.Equals(f.Name, FamilyName, StringComparison.OrdinalIgnoreCase));
       }

@@ -14,8 +14,8 @@ namespace Rhino.DocObjects.Tables
     }
     public override ModelComponentType ComponentType => ModelComponentType.DimStyle;
     public int CurrentIndex { get; private set; }
-    /// <summary>The host's built-in styles (not in the table): the default style.</summary>
-    public DimensionStyle[] BuiltInStyles => new[] { new DimensionStyle { Name = "Default" } };
+    /// <summary>The host's built-in styles (not in the table): the default style and the geometric tolerance root style, in the host's symbol font.</summary>
+    public DimensionStyle[] BuiltInStyles => new[] { new DimensionStyle { Name = "Default" }, new DimensionStyle { Name = "Geometric Tolerance Root", Font = new Font("Y14.5-2018") } };
     public DimensionStyle Current => FindIndex(CurrentIndex);
     public Guid CurrentId => Current?.Id ?? Guid.Empty;
     public DimensionStyle Find(Guid id, bool ignoreDeleted)
