@@ -121,6 +121,8 @@ namespace Host
         try
         {
           plugin = (Rhino.PlugIns.PlugIn)Activator.CreateInstance(type);
+          // The commands made from here to the end of CreateCommands are the plug-in's from their constructors on.
+          Rhino.PlugIns.PlugIn.MakingCommands = plugin;
           foreach (var commandType in types.Where(t => IsCreatable(t, typeof(Rhino.Commands.Command))))
           {
             try
@@ -135,6 +137,7 @@ namespace Host
             }
           }
           plugin.RunCreateCommands();
+          Rhino.PlugIns.PlugIn.MakingCommands = null;
           foreach (var command in plugin.GetCommands().Where(c => !created.ContainsKey(c)))
             created.Add(command, command.GetType());
           string message = null;
@@ -148,6 +151,7 @@ namespace Host
         }
         catch (Exception ex)
         {
+          Rhino.PlugIns.PlugIn.MakingCommands = null;
           log.WriteLine("Plug-in {0} failed to load: {1}", type.FullName, Inner(ex).Message);
           return;
         }

@@ -167,5 +167,58 @@ namespace Tests
         Assert.EndsWith("Command OptionsPage: Failure", s.Text.TrimEnd());
       }
     }
+
+    /// <summary>One start of the host in a domain of its own (its own plug-ins, commands and their settings): it loads
+    /// the plug-ins beside it, runs Alerter, and exits. The Options page shown is read, and in the first start set to
+    /// alerting after 3 minutes and accepted; the second cancels it.</summary>
+    public sealed class AlerterHostStart : MarshalByRefObject
+    {
+      public string Run(bool set)
+      {
+        Console.SetOut(new System.IO.StringWriter());
+        Eto.Headless.HeadlessPlatform.Start();
+        var registry = new Host.CommandRegistry();
+        registry.LoadFolder(System.IO.Path.GetDirectoryName(typeof(Host.CommandRegistry).Assembly.Location), System.IO.TextWriter.Null);
+        registry.LoadAssembly(typeof(Host.CommandRegistry).Assembly, System.IO.TextWriter.Null);
+        string shown = null;
+        Eto.Headless.HeadlessPlatform.Showing += (sender, e) =>
+        {
+          if (!(e.Widget is Eto.Forms.Dialog<bool> dialog)) return;
+          var enable = dialog.Children.OfType<Eto.Forms.CheckBox>().Single(c => c.Text == "Enable command alerting");
+          var minutes = dialog.Children.OfType<Eto.Forms.NumericStepper>().Single();
+          shown = enable.Checked + " " + minutes.Value;
+          if (set) { enable.Checked = true; minutes.Value = 3; }
+          dialog.Children.OfType<Eto.Forms.Button>().Single(b => b.Text == (set ? "OK" : "Cancel")).PerformClick();
+        };
+        registry.RunLine("Alerter");
+        registry.RunLine("Exit");
+        Host.Program.Exit();
+        return shown;
+      }
+    }
+
+    [Fact]
+    public void AlerterOptionsLastWhenTheHostExitsAndStartsAgain()
+    {
+      var data = System.IO.Directory.CreateDirectory(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "host_data_" + Guid.NewGuid().ToString("N"))).FullName;
+      var saved = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME");
+      Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", data);
+      try
+      {
+        string Start(bool set)
+        {
+          // (the domain is not unloaded: the windowing libraries do not outlive an unload under Mono)
+          var domain = AppDomain.CreateDomain("host", null, AppDomain.CurrentDomain.SetupInformation);
+          return ((AlerterHostStart)domain.CreateInstanceAndUnwrap(typeof(AlerterHostStart).Assembly.FullName, typeof(AlerterHostStart).FullName)).Run(set);
+        }
+        Assert.Equal("False 0", Start(true));
+        Assert.Equal("True 3", Start(false));
+      }
+      finally
+      {
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", saved);
+        System.IO.Directory.Delete(data, true);
+      }
+    }
   }
 }

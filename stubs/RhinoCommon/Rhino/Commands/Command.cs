@@ -6,7 +6,7 @@ namespace Rhino.Commands
 {
   public abstract class Command
   {
-    protected Command() { lock (s_all) s_all.Add(new WeakReference<Command>(this)); }
+    protected Command() { m_plugin = Rhino.PlugIns.PlugIn.MakingCommands; lock (s_all) s_all.Add(new WeakReference<Command>(this)); }
     /// <summary>True when a change of a result object's attributes also replays the command's history.</summary>
     protected bool HistoryReplayOnObjectAttributeChange { get; set; }
     static readonly System.Collections.Generic.List<WeakReference<Command>> s_all = new System.Collections.Generic.List<WeakReference<Command>>();
@@ -42,7 +42,7 @@ namespace Rhino.Commands
     }
 
     Rhino.PersistentSettings m_settings;
-    /// <summary>The command's settings, kept for the session.</summary>
+    /// <summary>The command's settings: its plug-in's child settings of its name (also when read in its constructor).</summary>
     public Rhino.PersistentSettings Settings
     {
       get { return m_settings ?? (m_settings = PlugIn != null ? PlugIn.Settings.AddChild(EnglishName) : new Rhino.PersistentSettings()); }

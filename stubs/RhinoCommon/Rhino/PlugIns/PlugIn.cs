@@ -27,9 +27,19 @@ namespace Rhino.PlugIns
     /// <summary>The commands the host registered for this plug-in.</summary>
     public Rhino.Commands.Command[] GetCommands() { return m_commands.ToArray(); }
 
+    /// <summary>The plug-in whose commands the host is making: a command made meanwhile is the plug-in's from its constructor on.</summary>
+    internal static PlugIn MakingCommands;
+
     PersistentSettings m_settings;
-    /// <summary>The plug-in's settings: read from its settings file when the host loads it, written back when the host exits.</summary>
-    public PersistentSettings Settings => m_settings ?? (m_settings = new PersistentSettings());
+    /// <summary>The plug-in's settings: read from its settings file when first asked for (its commands may ask as the host makes them), written back when the host exits.</summary>
+    public PersistentSettings Settings
+    {
+      get
+      {
+        if (m_settings == null) PlugInSettingsFile.Read(this, m_settings = new PersistentSettings());
+        return m_settings;
+      }
+    }
 
     public virtual PlugInLoadTime LoadTime => PlugInLoadTime.WhenNeeded;
     /// <summary>The settings of one of this plug-in's commands.</summary>
@@ -236,7 +246,6 @@ namespace Rhino.PlugIns
     internal LoadReturnCode Load(ref string errorMessage)
     {
       s_loaded.Add(this);
-      PlugInSettingsFile.Read(this, Settings);
       return OnLoad(ref errorMessage);
     }
 

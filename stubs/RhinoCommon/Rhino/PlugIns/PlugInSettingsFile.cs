@@ -1,5 +1,5 @@
 // Stand-in for the host's store of plug-in settings: one XML file a plug-in in the host's data
-// folder ("Plug-ins/<name> (<id>)/settings.xml"), read when the host loads the plug-in and written
+// folder ("Plug-ins/<name> (<id>)/settings.xml"), read when the plug-in's settings are first asked for and written
 // when the host exits, after the plug-in's shutdown. Each value keeps its type; child settings
 // (a command's) nest as elements of their own.
 using System;
