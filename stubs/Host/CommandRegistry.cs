@@ -229,7 +229,10 @@ namespace Host
       RunCommand(name);
       // A command that called RhinoApp.Exit ends the host.
       if (Rhino.RhinoApp.ExitRequested) { Rhino.RhinoApp.ExitRequested = false; return false; }
-      return true;
+      // A line typed at a prompt after '!' cancelled the command: it runs now.
+      var next = Rhino.RhinoApp.LineAfterCancel;
+      Rhino.RhinoApp.LineAfterCancel = null;
+      return next == null || RunLine(next);
     }
 
     public string RunCommand(string typedName)

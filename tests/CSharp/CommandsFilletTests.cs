@@ -134,6 +134,26 @@ namespace Tests
     }
 
     [Fact]
+    public void BangTypedWhileFilletSrfWaitsCancelsItThenRunsTheRestOfTheLine()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        AddFloorAndWall(s);
+        // The line typed at FilletSrf's first prompt.
+        Console.SetIn(new StringReader("! _-Polygon 0,0,0 5,0,0\n"));
+        s.Run("-FilletSrf");
+
+        Assert.DoesNotContain("Unknown command option or value", s.Text);
+        var cancelled = s.Text.IndexOf("Command FilletSrf: Cancel", StringComparison.Ordinal);
+        Assert.InRange(cancelled, 0, s.Text.IndexOf("Command Polygon: Success", StringComparison.Ordinal));
+        var polygon = (Curve)s.Doc.Objects.Single(o => o.Name == null).Geometry;
+        Assert.True(polygon.TryGetPolyline(out Polyline corners) && corners.IsClosed);
+        Assert.All(corners, p => Assert.Equal(5, p.DistanceTo(Point3d.Origin), 6));
+        Assert.Equal(2, s.Doc.Objects.Count(o => o.Geometry is Brep));
+      }
+    }
+
+    [Fact]
     public void FilletSrfToRailRollsFromTheRailOnTheFloorToTheWall()
     {
       using (var s = new CommandsTests.Session())

@@ -187,6 +187,9 @@ namespace Rhino
       return items;
     }
 
+    /// <summary>A line typed at a prompt after '!': it cancels the running command, and the host runs it once the command has ended.</summary>
+    internal static string LineAfterCancel;
+
     /// <summary>The next typed item for a prompt, or null at the end of input.</summary>
     internal static string ReadItem()
     {
@@ -194,6 +197,7 @@ namespace Rhino
       {
         var line = LineSource();
         if (line == null) return null;
+        if (line.TrimStart().StartsWith("!")) { LineAfterCancel = line; return "Esc"; }
         QueueItems(SplitItems(line));
         if (line.Trim().Length == 0) return string.Empty;
       }
