@@ -34,6 +34,7 @@ namespace Tests
     const string GlassMaterial = "{d702665d-e5ef-4eb0-bae2-5ae97e437cf0}";
     const string PhysicalSkyTexture = "{816e5250-e64b-460c-bbfb-a8dfc7d447ba}";
     const string PrintWidth = "{52a53903-46bf-42c2-818f-c23344fc53c5}";
+    const string RenderAttributes = "{6c814c77-ec1b-44d6-bf5a-e637d4b34256}";
 
     /// <summary>A Bake Content component with its Bake input added and set, baking what the source gives.</summary>
     static IGH_Component Baking(IGH_Component source)
@@ -79,6 +80,29 @@ namespace Tests
           Assert.All(points, x => Assert.Equal(index, x.Attributes.LayerIndex));
         }
         finally { System.IO.File.Delete(file); }
+      }
+    }
+
+    [Fact]
+    public void BakeOfASavedDocumentGivesThePointItsRenderMaterial()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var glass = PlaceAll(GlassMaterial);
+        Set(glass, Input(glass, "Name"), "IO_Glass");
+        var render = PlaceAll(RenderAttributes, glass.OnPingDocument());
+        Wire(render, "Object Material", glass);
+        var obj = Place(ModelObjectComponent, glass.OnPingDocument());
+        Set(obj, Input(obj, "Geometry"), new Point3d(1, 2, 3));
+        Wire(obj, "Render", render);
+        var bake = Baking(obj);
+
+        Assert.Equal("", Problems(Opened(Solved(obj.OnPingDocument()), bake)));
+        var attributes = s.Doc.Objects.Single().Attributes;
+        Assert.Equal(Rhino.DocObjects.ObjectMaterialSource.MaterialFromObject, attributes.MaterialSource);
+        var material = s.Doc.Materials[attributes.MaterialIndex];
+        Assert.Equal("IO_Glass", material.Name);
+        Assert.Equal("IO_Glass", s.Doc.RenderMaterials.Find(material.RenderMaterialInstanceId).Name);
       }
     }
 

@@ -560,7 +560,7 @@ Namespace Grasshopper.Rhinoceros.Render
         End If
 
         Dim canModify As Boolean = context.Permisions.HasFlag(PushContentPermissions.Modify)
-        Dim batch As ModelContentName = context.Batch(modelContent.Path)
+        Dim batch As ModelContentName = context.Path(modelContent)
         Dim runtimeId As Guid? = modelContent.RuntimeId(context.Target)
 
         ' Try find the material on the target.

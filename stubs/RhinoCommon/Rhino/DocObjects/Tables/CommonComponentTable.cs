@@ -33,6 +33,7 @@ namespace Rhino.DocObjects.Tables
       item.Index = m_items.Count;
       item.IsDeleted = false;
       item.Document = m_doc;
+      item.IsDocumentControlled = m_doc != null; item.ModelSerialNumber = m_doc?.RuntimeSerialNumber ?? 0;
       m_items.Add(item);
       if (m_doc != null) m_doc.Modified = true;
       OnChanged(0, item.Index, null, item);
@@ -54,6 +55,7 @@ namespace Rhino.DocObjects.Tables
       newSettings.Index = index;
       newSettings.IsDeleted = old.IsDeleted;
       newSettings.Document = m_doc;
+      newSettings.IsDocumentControlled = m_doc != null; newSettings.ModelSerialNumber = m_doc?.RuntimeSerialNumber ?? 0;
       m_items[index] = newSettings;
       OnChanged(3, index, old, newSettings);
       return true;
