@@ -84,6 +84,43 @@ namespace Tests
     }
 
     [Fact]
+    public void BakeAndBlockExportOfASavedDocumentKeepTheNameOfAColouredLayer()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var layer = Place(ModelLayerComponent);
+        Set(layer, Input(layer, "Name"), "IO_Layer_A");
+        Set(layer, Input(layer, "Display Colour"), new GH_Colour(System.Drawing.Color.Green));
+        var obj = Place(ModelObjectComponent, layer.OnPingDocument());
+        Set(obj, Input(obj, "Geometry"), new Point3d(1, 2, 3), new Point3d(4, 5, 6));
+        Set(obj, Input(obj, "Name"), "PtA", "PtB");
+        Wire(obj, "Layer", layer);
+        var bake = Baking(obj);
+        var block = Place(ModelBlockDefinition, layer.OnPingDocument());
+        Wire(block, "Objects", obj);
+        Set(block, Input(block, "Name"), "Part");
+        var export = PlaceAll(ExportBlockDefinition, layer.OnPingDocument());
+        Wire(export, "Block Definition", block);
+        var blockFile = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "block-" + System.Guid.NewGuid().ToString("N") + ".3dm");
+        var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "baked-" + System.Guid.NewGuid().ToString("N") + ".3dm");
+        Set(export, Input(export, "File Path"), blockFile);
+        Set(export, Input(export, "Export"), true);
+        try
+        {
+          var opened = Solved(layer.OnPingDocument());
+          Assert.Equal("", Problems(Opened(opened, bake)) + Problems(Opened(opened, export)));
+          s.Run("-Export " + file);
+          var model = Rhino.FileIO.File3dm.Read(file);
+          var index = model.AllLayers.Single(x => x.Name == "IO_Layer_A").Index;
+          Assert.Equal(new[] { "PtA", "PtB" }, model.Objects.Select(x => x.Attributes.Name).OrderBy(x => x));
+          Assert.All(model.Objects, x => Assert.Equal(index, x.Attributes.LayerIndex));
+          Assert.Equal(new[] { "PtA", "PtB" }, Rhino.FileIO.File3dm.Read(blockFile).Objects.Select(x => x.Attributes.Name).OrderBy(x => x));
+        }
+        finally { System.IO.File.Delete(file); System.IO.File.Delete(blockFile); }
+      }
+    }
+
+    [Fact]
     public void BakeOfASavedDocumentGivesThePointItsRenderMaterial()
     {
       using (var s = new CommandsTests.Session())

@@ -100,7 +100,8 @@ namespace Rhino.DocObjects.Tables
       var l = FindIndex(layerIndex);
       if (l == null) return false;
       var old = l.ShallowCopy();
-      l.Name = newSettings.Name; l.Color = newSettings.Color; l.IsVisible = newSettings.IsVisible; l.IsLocked = newSettings.IsLocked;
+      if (!string.IsNullOrEmpty(newSettings.Name)) l.Name = newSettings.Name;
+      l.Color = newSettings.Color; l.IsVisible = newSettings.IsVisible; l.IsLocked = newSettings.IsLocked;
       l.ParentLayerId = newSettings.ParentLayerId; l.LinetypeIndex = newSettings.LinetypeIndex; l.PlotWeight = newSettings.PlotWeight;
       m_doc.RaiseLayerTableEvent(new LayerTableEventArgs(m_doc, LayerTableEventType.Modified, layerIndex, old, l));
       return true;
