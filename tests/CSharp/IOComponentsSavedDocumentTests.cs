@@ -34,6 +34,7 @@ namespace Tests
     const string GlassMaterial = "{d702665d-e5ef-4eb0-bae2-5ae97e437cf0}";
     const string PhysicalSkyTexture = "{816e5250-e64b-460c-bbfb-a8dfc7d447ba}";
     const string PrintWidth = "{52a53903-46bf-42c2-818f-c23344fc53c5}";
+    const string RenderAttributes = "{6c814c77-ec1b-44d6-bf5a-e637d4b34256}";
 
     /// <summary>A Bake Content component with its Bake input added and set, baking what the source gives.</summary>
     static IGH_Component Baking(IGH_Component source)
@@ -79,6 +80,66 @@ namespace Tests
           Assert.All(points, x => Assert.Equal(index, x.Attributes.LayerIndex));
         }
         finally { System.IO.File.Delete(file); }
+      }
+    }
+
+    [Fact]
+    public void BakeAndBlockExportOfASavedDocumentKeepTheNameOfAColouredLayer()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var layer = Place(ModelLayerComponent);
+        Set(layer, Input(layer, "Name"), "IO_Layer_A");
+        Set(layer, Input(layer, "Display Colour"), new GH_Colour(System.Drawing.Color.Green));
+        var obj = Place(ModelObjectComponent, layer.OnPingDocument());
+        Set(obj, Input(obj, "Geometry"), new Point3d(1, 2, 3), new Point3d(4, 5, 6));
+        Set(obj, Input(obj, "Name"), "PtA", "PtB");
+        Wire(obj, "Layer", layer);
+        var bake = Baking(obj);
+        var block = Place(ModelBlockDefinition, layer.OnPingDocument());
+        Wire(block, "Objects", obj);
+        Set(block, Input(block, "Name"), "Part");
+        var export = PlaceAll(ExportBlockDefinition, layer.OnPingDocument());
+        Wire(export, "Block Definition", block);
+        var blockFile = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "block-" + System.Guid.NewGuid().ToString("N") + ".3dm");
+        var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "baked-" + System.Guid.NewGuid().ToString("N") + ".3dm");
+        Set(export, Input(export, "File Path"), blockFile);
+        Set(export, Input(export, "Export"), true);
+        try
+        {
+          var opened = Solved(layer.OnPingDocument());
+          Assert.Equal("", Problems(Opened(opened, bake)) + Problems(Opened(opened, export)));
+          s.Run("-Export " + file);
+          var model = Rhino.FileIO.File3dm.Read(file);
+          var index = model.AllLayers.Single(x => x.Name == "IO_Layer_A").Index;
+          Assert.Equal(new[] { "PtA", "PtB" }, model.Objects.Select(x => x.Attributes.Name).OrderBy(x => x));
+          Assert.All(model.Objects, x => Assert.Equal(index, x.Attributes.LayerIndex));
+          Assert.Equal(new[] { "PtA", "PtB" }, Rhino.FileIO.File3dm.Read(blockFile).Objects.Select(x => x.Attributes.Name).OrderBy(x => x));
+        }
+        finally { System.IO.File.Delete(file); System.IO.File.Delete(blockFile); }
+      }
+    }
+
+    [Fact]
+    public void BakeOfASavedDocumentGivesThePointItsRenderMaterial()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var glass = PlaceAll(GlassMaterial);
+        Set(glass, Input(glass, "Name"), "IO_Glass");
+        var render = PlaceAll(RenderAttributes, glass.OnPingDocument());
+        Wire(render, "Object Material", glass);
+        var obj = Place(ModelObjectComponent, glass.OnPingDocument());
+        Set(obj, Input(obj, "Geometry"), new Point3d(1, 2, 3));
+        Wire(obj, "Render", render);
+        var bake = Baking(obj);
+
+        Assert.Equal("", Problems(Opened(Solved(obj.OnPingDocument()), bake)));
+        var attributes = s.Doc.Objects.Single().Attributes;
+        Assert.Equal(Rhino.DocObjects.ObjectMaterialSource.MaterialFromObject, attributes.MaterialSource);
+        var material = s.Doc.Materials[attributes.MaterialIndex];
+        Assert.Equal("IO_Glass", material.Name);
+        Assert.Equal("IO_Glass", s.Doc.RenderMaterials.Find(material.RenderMaterialInstanceId).Name);
       }
     }
 
