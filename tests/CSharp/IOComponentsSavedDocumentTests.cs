@@ -34,6 +34,9 @@ namespace Tests
     const string GlassMaterial = "{d702665d-e5ef-4eb0-bae2-5ae97e437cf0}";
     const string PhysicalSkyTexture = "{816e5250-e64b-460c-bbfb-a8dfc7d447ba}";
     const string PrintWidth = "{52a53903-46bf-42c2-818f-c23344fc53c5}";
+    const string CheckerTexture = "{e7a2e1e0-779f-4b43-bc99-04b102d31ec4}";
+    const string TextureEvaluator = "{9834dbb0-5d3c-4c50-ae4f-2b52097b949d}";
+    const string SaveTextureImage = "{e5533f6d-ccd4-409f-b53c-53c1599a9564}";
 
     /// <summary>A Bake Content component with its Bake input added and set, baking what the source gives.</summary>
     static IGH_Component Baking(IGH_Component source)
@@ -261,6 +264,41 @@ namespace Tests
       Assert.Equal(true, Output(opened, "Use Document Sun"));
     }
   
+    [Fact]
+    public void CheckerTextureOfASavedDocumentIsEvaluatedAndSavedAsAnImage()
+    {
+      var checker = PlaceAll(CheckerTexture);
+      Set(checker, Input(checker, "Name"), "IO_Checker");
+      Set(checker, Input(checker, "Colour 1"), new GH_Colour(System.Drawing.Color.Red));
+      Set(checker, Input(checker, "Colour 2"), new GH_Colour(System.Drawing.Color.Blue));
+      var evaluate = PlaceAll(TextureEvaluator, checker.OnPingDocument());
+      Wire(evaluate, "Texture", checker);
+      Set(evaluate, Input(evaluate, "UVW"), new Point3d(0.1, 0.1, 0), new Point3d(0.6, 0.1, 0));
+      var save = PlaceAll(SaveTextureImage, checker.OnPingDocument());
+      Wire(save, "Texture", checker);
+      var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "checker-" + System.Guid.NewGuid().ToString("N") + ".png");
+      Set(save, Input(save, "File Path"), file);
+      Set(save, Input(save, "Width"), 64);
+      Set(save, Input(save, "Height"), 48);
+      Set(save, Input(save, "Export"), true);
+      try
+      {
+        var opened = Solved(checker.OnPingDocument());
+        Assert.Equal("", Problems(Opened(opened, evaluate)) + Problems(Opened(opened, save)));
+        // The cells are half a unit wide: (0.1, 0.1) lies in the first colour's cell, (0.6, 0.1) in the second's.
+        var colours = Values(Opened(opened, evaluate), evaluate.Params.IndexOfOutputParam("Colour")).Cast<System.Drawing.Color>();
+        Assert.Equal(new[] { System.Drawing.Color.Red.ToArgb(), System.Drawing.Color.Blue.ToArgb() }, colours.Select(x => x.ToArgb()));
+        using (var image = new System.Drawing.Bitmap(file))
+        {
+          Assert.Equal(new System.Drawing.Size(64, 48), image.Size);
+          // v runs upwards: the bottom left corner is the first colour, the bottom right the second.
+          Assert.Equal(System.Drawing.Color.Red.ToArgb(), image.GetPixel(0, 47).ToArgb());
+          Assert.Equal(System.Drawing.Color.Blue.ToArgb(), image.GetPixel(63, 47).ToArgb());
+        }
+      }
+      finally { System.IO.File.Delete(file); }
+    }
+
     [Fact]
     public void PrintWidthInputOfASavedDocumentNamesItsTypeWhenEmpty()
     {

@@ -1,4 +1,5 @@
-// Stand-in for the host's render texture: fields and children; its pixels are not evaluated.
+// Stand-in for the host's render texture: fields and children; image, single-colour and two-colour procedural
+// textures give their colours through an evaluator.
 using System;
 
 namespace Rhino.Render
@@ -43,7 +44,6 @@ namespace Rhino.Render
       }
     }
 
-    /// <summary>An evaluator of the texture's colours: an image texture is sampled from its file (repeating, nearest pixel); other textures have none.</summary>
     /// <summary>Fills the bitmap with the texture's colours over the unit square (v upwards); false, leaving it as it is, for textures without an evaluator.</summary>
     public bool GenerateTextureSimulation(ref System.Drawing.Bitmap bitmap, TextureEvaluatorFlags ef)
     {
@@ -61,11 +61,16 @@ namespace Rhino.Render
       }
       return true;
     }
+    /// <summary>An evaluator of the texture's colours: a single-colour texture gives its colour, the checker, addition,
+    /// multiplication and blend textures mix their two colour slots, an image texture is sampled from its file
+    /// (repeating, nearest pixel); other textures have none.</summary>
     public virtual TextureEvaluator CreateEvaluator(TextureEvaluatorFlags evaluatorFlags)
     {
       // A single-colour texture gives its colour everywhere.
       if (TypeId == ContentUuids.SingleColorTextureType)
         return new ColorTextureEvaluator(evaluatorFlags, Fields.TryGetValue("color-one", out Display.Color4f colour) ? colour : Display.Color4f.Black);
+      if (Array.IndexOf(new[] { ContentUuids.Texture2DCheckerTextureType, ContentUuids.Texture3DCheckerTextureType, ContentUuids.AddTextureType, ContentUuids.MultiplyTextureType, ContentUuids.BlendTextureType }, TypeId) >= 0)
+        return new TwoColourTextureEvaluator(evaluatorFlags, this);
       var file = Filename;
       if (string.IsNullOrEmpty(file) || !System.IO.File.Exists(file)) return null;
       try { return new ImageTextureEvaluator(evaluatorFlags, new System.Drawing.Bitmap(file)); }
@@ -77,6 +82,47 @@ namespace Rhino.Render
       readonly Display.Color4f m_colour;
       public ColorTextureEvaluator(TextureEvaluatorFlags flags, Display.Color4f colour) : base(flags) { m_colour = colour; }
       public override Display.Color4f GetColor(Geometry.Point3d uvw, Geometry.Vector3d duvwdx, Geometry.Vector3d duvwdy) { return m_colour; }
+    }
+
+    /// <summary>
+    /// The colours of the slots "color-one" and "color-two" (swapped by "swap-colors"; black and white when unset; a
+    /// child texture in a slot that is on is mixed over the slot's colour by the slot's amount) mixed as the kind
+    /// mixes them: the checker takes the first where the cells (two a unit) along u, v (and w for the 3D checker) add
+    /// up even, the second where odd; addition adds them, multiplication multiplies them; the blend goes from the
+    /// first to the second by "blend-factor" (0.5 when unset), or by the luminance of its "blend-texture" child where
+    /// "texture-on" is set.
+    /// </summary>
+    sealed class TwoColourTextureEvaluator : TextureEvaluator
+    {
+      readonly Guid m_type;
+      readonly double m_factor;
+      readonly TextureEvaluator m_factor_texture;
+      readonly (Display.Color4f colour, TextureEvaluator child, float amount)[] m_slots;
+      public TwoColourTextureEvaluator(TextureEvaluatorFlags flags, RenderTexture texture) : base(flags)
+      {
+        m_type = texture.TypeId;
+        m_factor = texture.Fields.TryGetValue("blend-factor", out double factor) ? factor : 0.5;
+        if (texture.Fields.TryGetValue("texture-on", out bool on) && on) m_factor_texture = (texture.FindChild("blend-texture") as RenderTexture)?.CreateEvaluator(flags);
+        (Display.Color4f, TextureEvaluator, float) Slot(string name, Display.Color4f unset) =>
+          (texture.Fields.TryGetValue(name, out Display.Color4f c) ? c : unset, texture.ChildSlotOn(name) ? (texture.FindChild(name) as RenderTexture)?.CreateEvaluator(flags) : null, (float)(texture.ChildSlotAmount(name) / 100.0));
+        m_slots = new[] { Slot("color-one", Display.Color4f.Black), Slot("color-two", Display.Color4f.White) };
+        if (texture.Fields.TryGetValue("swap-colors", out bool swap) && swap) Array.Reverse(m_slots);
+      }
+      Display.Color4f Colour(int slot, Geometry.Point3d uvw, Geometry.Vector3d dx, Geometry.Vector3d dy)
+      {
+        var (colour, child, amount) = m_slots[slot];
+        return child == null ? colour : colour.BlendTo(amount, child.GetColor(uvw, dx, dy));
+      }
+      public override Display.Color4f GetColor(Geometry.Point3d uvw, Geometry.Vector3d duvwdx, Geometry.Vector3d duvwdy)
+      {
+        Display.Color4f a = Colour(0, uvw, duvwdx, duvwdy), b = Colour(1, uvw, duvwdx, duvwdy);
+        if (m_type == ContentUuids.AddTextureType) return new Display.Color4f(a.R + b.R, a.G + b.G, a.B + b.B, Math.Min(1f, a.A + b.A));
+        if (m_type == ContentUuids.MultiplyTextureType) return new Display.Color4f(a.R * b.R, a.G * b.G, a.B * b.B, a.A * b.A);
+        if (m_type == ContentUuids.BlendTextureType) return a.BlendTo(m_factor_texture != null ? m_factor_texture.GetColor(uvw, duvwdx, duvwdy).L : (float)m_factor, b);
+        double cells = Math.Floor(2 * uvw.X) + Math.Floor(2 * uvw.Y) + (m_type == ContentUuids.Texture3DCheckerTextureType ? Math.Floor(2 * uvw.Z) : 0);
+        return cells % 2 == 0 ? a : b;
+      }
+      protected override void Dispose(bool disposing) { if (disposing) { m_factor_texture?.Dispose(); foreach (var s in m_slots) s.child?.Dispose(); } }
     }
 
     sealed class ImageTextureEvaluator : TextureEvaluator
