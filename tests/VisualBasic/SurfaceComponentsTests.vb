@@ -90,6 +90,40 @@ Public Class SurfaceComponentsTests
   End Sub
 
   <Fact>
+  Public Sub VolumeOfASavedDocumentMeasuresASphereAndACappedCylinderOnTheirSurfaces()
+    ' The sphere of radius 2 holds 32 pi / 3; the cylinder of radius 1 and length 3, its ends capped by Cap
+    ' Holes, holds 3 pi with its centroid halfway up. The document is saved and opened again, as a user does.
+    Dim document As New GH_Document()
+    Dim sphere As IGH_Component = Place("{DABC854D-F50E-408a-B001-D043C7DE151D}", document, Nothing, New GH_Number(2))
+    Dim cylinder As IGH_Component = Place("{0373008A-80EE-45be-887D-AB5A244AFC29}", document, Nothing, New GH_Number(1), New GH_Number(3))
+    Dim cap As IGH_Component = Place("{B648D933-DDEA-4e75-834C-8F6F3793E311}", document)
+    cap.Params.Input(0).AddSource(cylinder.Params.Output(0))
+    Dim volumes As New List(Of IGH_Component)
+    For Each solid As IGH_Component In {sphere, cap}
+      Dim volume As IGH_Component = Place("{224F7648-5956-4b26-80D9-8D771F3DFD5D}", document)
+      volume.Params.Input(0).AddSource(solid.Params.Output(0))
+      volumes.Add(volume)
+    Next
+    Dim file As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "volumes_" & Guid.NewGuid().ToString("N") & ".ghx")
+    Try
+      Assert.True(New GH_DocumentIO(document).Save(file))
+      Dim io As New GH_DocumentIO()
+      Assert.True(io.Open(file))
+      io.Document.Enabled = True
+      io.Document.NewSolution(False)
+      Dim opened As IGH_Component() = volumes.Select(Function(v) DirectCast(io.Document.FindObject(v.InstanceGuid, True), IGH_Component)).ToArray()
+      For Each volume As IGH_Component In opened
+        Assert.Equal("", Messages(volume, GH_RuntimeMessageLevel.Error) & Messages(volume, GH_RuntimeMessageLevel.Warning))
+      Next
+      Assert.Equal(32 * Math.PI / 3, CDbl(Values(opened(0), 0).Single()), 4)
+      Assert.Equal(3 * Math.PI, CDbl(Values(opened(1), 0).Single()), 4)
+      Assert.Equal(1.5, CType(Values(opened(1), 1).Single(), Point3d).Z, 4)
+    Finally
+      System.IO.File.Delete(file)
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub AnalysisMeasuresBrepsAndRejectsOpenCurves()
     ' Area and volume of the 2 x 3 x 4 box brep, with their centroids in the middle of the box.
     Dim area As IGH_Component = Solve("{2E205F24-9279-47b2-B414-D06DCD0B21A7}", BoxBrep())

@@ -204,7 +204,9 @@ namespace Rhino.Geometry
         caps.Add(loop);
       }
       if (caps.Count == 0) return null;
-      return new Brep(m_faces.Concat(caps));
+      var capped = DuplicateBrep();
+      capped.m_faces.AddRange(caps);
+      return capped;
     }
     public Collections.BrepEdgeList Edges => new Collections.BrepEdgeList(this);
     public Collections.BrepTrimList Trims => new Collections.BrepTrimList(this);
@@ -268,7 +270,7 @@ namespace Rhino.Geometry
     {
       foreach (var f in m_faces) for (int i = 0; i < f.Count; i++) f[i] = xform * f[i];
     }
-    internal override GeometryBase DuplicateShallowCopy() { return new Brep(m_faces) { m_face_material_channels = new Dictionary<int, int>(m_face_material_channels) }; }
+    internal override GeometryBase DuplicateShallowCopy() { return new Brep(m_faces) { m_face_material_channels = new Dictionary<int, int>(m_face_material_channels), m_face_surfaces = new Dictionary<int, Surface>(m_face_surfaces) }; }
     public Brep DuplicateBrep() { return (Brep)Duplicate(); }
     public void Flip() { foreach (var f in m_faces) f.Reverse(); }
     public void Append(Brep other) { if (other != null) foreach (var f in other.m_faces) m_faces.Add(f.ToList()); }

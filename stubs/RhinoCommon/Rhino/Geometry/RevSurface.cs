@@ -41,11 +41,30 @@ namespace Rhino.Geometry
       var a = m_axis; a.Transform(xform); m_axis = a;
     }
     internal override GeometryBase DuplicateShallowCopy() { var s = (RevSurface)base.DuplicateShallowCopy(); s.m_curve = (Curve)m_curve.Duplicate(); return s; }
-    /// <summary>A one-face brep whose face keeps the surface (its area and mesh are the surface's); the face polygon runs through its four corners.</summary>
+    /// <summary>
+    /// A one-face brep that keeps the surface (its area, volume and mesh are the surface's); the face polygon runs
+    /// round the surface's four sides, curved sides sampled, so a side closed on itself (a seam) is an edge used
+    /// twice, a collapsed side (a pole) no edge, and the open sides are naked.
+    /// </summary>
     public override Brep ToBrep()
     {
+      const int n = 1024;
       Interval u = Domain(0), v = Domain(1);
-      var brep = new Brep(new[] { new[] { Evaluate(u.T0, v.T0), Evaluate(u.T1, v.T0), Evaluate(u.T1, v.T1), Evaluate(u.T0, v.T1) } });
+      var loop = new List<Point3d>();
+      for (int side = 0; side < 4; side++)
+        for (int i = 0; i <= n; i++)
+        {
+          double t = (double)i / n;
+          var p = side == 0 ? Evaluate(u.ParameterAt(t), v.T0) : side == 1 ? Evaluate(u.T1, v.ParameterAt(t)) : side == 2 ? Evaluate(u.ParameterAt(1 - t), v.T1) : Evaluate(u.T0, v.ParameterAt(1 - t));
+          int k = loop.Count;
+          if (k > 0 && p.EpsilonEquals(loop[k - 1], 1e-9)) continue;
+          // a point going on in line with the last two replaces the last (straight sides keep their ends only)
+          Vector3d a = k > 1 ? loop[k - 1] - loop[k - 2] : Vector3d.Zero, b = k > 1 ? p - loop[k - 1] : Vector3d.Zero;
+          if (a * b > 0 && Vector3d.CrossProduct(a, b).Length <= 1e-9 * a.Length * b.Length) loop[k - 1] = p;
+          else loop.Add(p);
+        }
+      while (loop.Count > 1 && loop[0].EpsilonEquals(loop[loop.Count - 1], 1e-9)) loop.RemoveAt(loop.Count - 1);
+      var brep = new Brep(new[] { loop });
       brep.m_face_surfaces[0] = this;
       return brep;
     }
