@@ -204,7 +204,9 @@ namespace Rhino.Geometry
         caps.Add(loop);
       }
       if (caps.Count == 0) return null;
-      return new Brep(m_faces.Concat(caps));
+      var capped = DuplicateBrep();
+      capped.m_faces.AddRange(caps);
+      return capped;
     }
     public Collections.BrepEdgeList Edges => new Collections.BrepEdgeList(this);
     public Collections.BrepTrimList Trims => new Collections.BrepTrimList(this);
