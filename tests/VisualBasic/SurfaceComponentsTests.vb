@@ -222,6 +222,27 @@ Public Class SurfaceComponentsTests
   End Sub
 
   <Fact>
+  Public Sub PlanarSurfaceFillsACircleOfASavedDocument()
+    ' Planar Srf wired to the Circle component (radius 2 on World XY), saved and opened again, fills the disc.
+    Dim document As New GH_Document()
+    Dim circle As IGH_Component = Place("{807B86E3-BE8D-4970-92B5-F8CDCB45B06B}", document, New GH_Plane(Plane.WorldXY), New GH_Number(2.0))
+    Dim planar As IGH_Component = Place("{D51E9B65-AA4E-4fd6-976C-CEF35D421D05}", document)
+    planar.Params.Input(0).AddSource(circle.Params.Output(0))
+    Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "planar_" & Guid.NewGuid().ToString("N") & ".gh")
+    Try
+      Assert.True(New GH_DocumentIO(document).Save(file))
+      Dim opened As New GH_DocumentIO()
+      Assert.True(opened.Open(file))
+      opened.Document.Enabled = True
+      opened.Document.NewSolution(False)
+      Dim disc As Brep = CType(Values(CType(opened.Document.FindObject(planar.InstanceGuid, True), IGH_Component), 0).Single(), Brep)
+      Assert.InRange(AreaMassProperties.Compute(disc).Area, 4 * Math.PI - 0.05, 4 * Math.PI)
+    Finally
+      IO.File.Delete(file)
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub FourPointSurfaceJoinsTheCornersInTheirOrder()
     ' Corners given round a 2 x 3 rectangle: the rulings join A with D and B with C (area 6, no
     ' twist), and the surface ends at C.

@@ -148,15 +148,15 @@ namespace Rhino.Geometry
         return v > 0 ? BrepSolidOrientation.Outward : v < 0 ? BrepSolidOrientation.Inward : BrepSolidOrientation.Unknown;
       }
     }
-    /// <summary>One planar face per closed planar polyline curve; other curves give no face.</summary>
+    /// <summary>One planar face per closed planar curve (a polyline's corners, else points along the curve); open curves give no face.</summary>
     public static Brep[] CreatePlanarBreps(IEnumerable<Curve> inputLoops, double tolerance)
     {
       var result = new List<Brep>();
       if (inputLoops == null) return null;
       foreach (var c in inputLoops)
       {
-        if (c == null || !c.IsClosed || !c.TryGetPlane(out _, Math.Max(tolerance, RhinoMath.ZeroTolerance)) || !c.TryGetPolyline(out Polyline pl)) continue;
-        var pts = pl.Take(pl.Count - 1).ToList();
+        if (c == null || !c.IsClosed || !c.TryGetPlane(out _, Math.Max(tolerance, RhinoMath.ZeroTolerance))) continue;
+        var pts = Polygon(c, tolerance);
         if (pts.Count >= 3) result.Add(new Brep(new[] { pts }));
       }
       return result.Count == 0 ? null : result.ToArray();
