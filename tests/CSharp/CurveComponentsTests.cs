@@ -18,6 +18,7 @@ namespace Tests
   public class CurveComponentsTests
   {
     const string CircleCNR = "{D114323A-E6EE-4164-946B-E4CA0CE15EFA}";
+    const string CirclePR = "{807B86E3-BE8D-4970-92B5-F8CDCB45B06B}";
     const string Discontinuity = "{269EAA85-9997-4d77-A9BA-4C58CB45C9D3}";
     const string Shatter = "{2AD2A4D4-3DE1-42f6-A4B8-F71835F35710}";
     const string SubCurve = "{429CBBA9-55EE-4e84-98EA-876C44DB879A}";
@@ -104,6 +105,23 @@ namespace Tests
       var failed = Solve(Offset, bent, 2.0, null, 1);
       Assert.Empty(Values(failed, 0));
       Assert.Contains("Offset plane must be provided", Messages(failed, GH_RuntimeMessageLevel.Error));
+    }
+
+    [Fact]
+    public void OffsetOfACircleInASavedDocumentRunsOutsideIt()
+    {
+      // Circle (radius 2 on World XY) wired into Offset Curve (distance 1): a closed curve of radius 3.
+      var document = new GH_Document();
+      var circle = Place(CirclePR, document);
+      Set(circle, 0, Plane.WorldXY);
+      Set(circle, 1, 2.0);
+      var offset = Place(Offset, document);
+      offset.Params.Input[0].AddSource(circle.Params.Output[0]);
+      Set(offset, 1, 1.0);
+      Set(offset, 3, 1);
+      var moved = (Curve)Values(Opened(Solved(document), offset), 0).Single();
+      Assert.True(moved.IsClosed);
+      for (int i = 0; i < 16; i++) Assert.Equal(3.0, moved.PointAt(moved.Domain.ParameterAt(i / 16.0)).DistanceTo(Point3d.Origin), 3);
     }
 
     [Fact]

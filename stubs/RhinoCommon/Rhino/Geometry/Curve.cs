@@ -708,7 +708,8 @@ namespace Rhino.Geometry
     public static Curve[] CreateMatchCurve(Curve curve0, bool reverse0, BlendContinuity continuity, Curve curve1, bool reverse1, PreserveEnd preserve, bool average) { return null; }
     /// <summary>
     /// Offset in the plane: lines are moved sideways, arcs and circles change radius and polylines
-    /// get sharp corners; other curves are not modelled (null).
+    /// get sharp corners (also other curves that are polylines); other curves go through their points
+    /// moved sideways at evenly spaced parameters (cubic, closed when the curve is).
     /// </summary>
     public Curve[] Offset(Plane plane, double distance, double tolerance, CurveOffsetCornerStyle cornerStyle)
     {
@@ -750,7 +751,19 @@ namespace Rhino.Geometry
         }
         return new Curve[] { new PolylineCurve(pts) };
       }
-      return null;
+      if (TryGetPolyline(out Polyline corners) && corners.Count >= 2) return new PolylineCurve(corners).Offset(plane, distance, tolerance, cornerStyle);
+      var d = Domain;
+      var moved = new List<Point3d>();
+      for (int i = 0; i <= Samples / 4; i++)
+      {
+        double t = d.ParameterAt(i / (Samples / 4.0));
+        var side = Vector3d.CrossProduct(TangentAt(t), plane.ZAxis);
+        if (!side.Unitize()) return null;
+        moved.Add(PointAt(t) + side * distance);
+      }
+      if (IsClosed) moved[moved.Count - 1] = moved[0];
+      var offset = CreateInterpolatedCurve(moved, 3, CurveKnotStyle.Chord);
+      return offset == null ? null : new[] { offset };
     }
     /// <summary>
     /// The offset toward the location, in the curve's plane (world Z as the normal for a curve that is
