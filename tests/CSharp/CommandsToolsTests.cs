@@ -156,6 +156,18 @@ namespace Tests
     }
 
     [Fact]
+    public void MeshCageEditCancelledAtTheReferenceCageEndsWithCancel()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var point = s.Doc.Objects.AddPoint(new Point3d(1, 2, 3));
+        s.Run("MeshCageEdit " + point + " \"\" Esc");
+        Assert.True(s.Text.Contains("Command MeshCageEdit: Cancel"), s.Text);
+        Assert.Single(s.Doc.Objects);
+      }
+    }
+
+    [Fact]
     public void SplitPointCloudSplitsAtTheTypedLineOrSaysAllAreOnOneSide()
     {
       using (var s = new CommandsTests.Session())

@@ -51,7 +51,8 @@ namespace Rhino.Input.Custom
       return m_filter == null || m_filter(rhObject, geometry, componentIndex);
     }
 
-    public ObjRef Object(int index) { return m_picked[index]; }
+    /// <summary>The picked object at the index; null past the picked ones (nothing picked).</summary>
+    public ObjRef Object(int index) { return index >= 0 && index < m_picked.Count ? m_picked[index] : null; }
     public Display.RhinoView View() { return RhinoDoc.ActiveDoc.Views.ActiveView; }
     public ObjRef[] Objects() { return m_picked.ToArray(); }
 
