@@ -99,6 +99,19 @@ namespace Tests
     }
 
     [Fact]
+    public void MultiMatchRefusesACurveThatIsNoEdge()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = s.Doc.Objects.AddSurface(Patch(0, 0, 0.5, 0, 1, 0));
+        var line = s.Doc.Objects.AddLine(new Point3d(1.2, 0, 0.3), new Point3d(1.2, 1, 0.3));
+        s.Run("TestMultiMatch " + id + " " + line + " \"\"");
+        Assert.Contains("Unknown command option or value: " + line, s.Text);
+        Assert.Contains("Command TestMultiMatch: Success", s.Text);
+      }
+    }
+
+    [Fact]
     public void Make2DDrawsTheBoxSeenFromAbove()
     {
       using (var s = new CommandsTests.Session())

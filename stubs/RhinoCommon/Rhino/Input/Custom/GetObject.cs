@@ -76,6 +76,8 @@ namespace Rhino.Input.Custom
       if (f == 0) return true;
       if (g is Curve c)
       {
+        // a curve object is a wire curve, never a brep's edge
+        if ((f & (GeometryAttributeFilter.WireCurve | GeometryAttributeFilter.EdgeCurve)) == GeometryAttributeFilter.EdgeCurve) return false;
         if ((f & (GeometryAttributeFilter.ClosedCurve | GeometryAttributeFilter.OpenCurve)) == GeometryAttributeFilter.ClosedCurve) return c.IsClosed;
         if ((f & (GeometryAttributeFilter.ClosedCurve | GeometryAttributeFilter.OpenCurve)) == GeometryAttributeFilter.OpenCurve) return !c.IsClosed;
       }
