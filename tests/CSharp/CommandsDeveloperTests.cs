@@ -176,6 +176,17 @@ namespace Tests
     }
 
     [Fact]
+    public void ObjectTableTestReadsTheTableAsAList()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        for (int i = 0; i < 3; i++) s.Run("Point " + i + ",0,0");
+        s.Run("TestJalveTia");
+        Assert.True(s.Text.Contains("Command TestJalveTia: Success"), s.Text);
+      }
+    }
+
+    [Fact]
     public void DisplayAttributeTestsReadBackWhatTheSettersStored()
     {
       using (var s = new CommandsTests.Session())

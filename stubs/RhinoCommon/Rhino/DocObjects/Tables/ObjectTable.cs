@@ -7,7 +7,7 @@ using Rhino.Geometry;
 
 namespace Rhino.DocObjects.Tables
 {
-  public class ObjectTable : IEnumerable<RhinoObject>
+  public class ObjectTable : IList<RhinoObject>
   {
     readonly RhinoDoc m_doc;
     readonly List<RhinoObject> m_objects = new List<RhinoObject>();
@@ -456,7 +456,20 @@ namespace Rhino.DocObjects.Tables
     public Guid Transform(RhinoObject obj, Transform xform, bool deleteOriginal) { return obj == null ? Guid.Empty : Transform(obj.Id, xform, deleteOriginal); }
     public Guid Duplicate(Guid objectId) { return Transform(objectId, Geometry.Transform.Identity, false); }
 
-    public IEnumerator<RhinoObject> GetEnumerator() { return m_objects.Where(o => !o.IsDeleted).ToList().GetEnumerator(); }
+    public IEnumerator<RhinoObject> GetEnumerator() { return Live().GetEnumerator(); }
     IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
+
+    /// <summary>The table read as a list: the objects not deleted, in the order added; it changes through the table's own calls only.</summary>
+    List<RhinoObject> Live() { return m_objects.Where(o => !o.IsDeleted).ToList(); }
+    RhinoObject IList<RhinoObject>.this[int index] { get { return Live()[index]; } set { throw new NotSupportedException(); } }
+    int IList<RhinoObject>.IndexOf(RhinoObject item) { return Live().IndexOf(item); }
+    void IList<RhinoObject>.Insert(int index, RhinoObject item) { throw new NotSupportedException(); }
+    void IList<RhinoObject>.RemoveAt(int index) { throw new NotSupportedException(); }
+    void ICollection<RhinoObject>.Add(RhinoObject item) { throw new NotSupportedException(); }
+    void ICollection<RhinoObject>.Clear() { throw new NotSupportedException(); }
+    bool ICollection<RhinoObject>.Contains(RhinoObject item) { return Live().Contains(item); }
+    void ICollection<RhinoObject>.CopyTo(RhinoObject[] array, int arrayIndex) { Live().CopyTo(array, arrayIndex); }
+    bool ICollection<RhinoObject>.Remove(RhinoObject item) { throw new NotSupportedException(); }
+    bool ICollection<RhinoObject>.IsReadOnly => true;
   }
 }
