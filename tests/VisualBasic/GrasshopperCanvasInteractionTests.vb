@@ -99,6 +99,31 @@ Public Class GrasshopperCanvasInteractionTests
   End Sub
 
   <Fact>
+  Public Sub AWireFromAComponentOutputToItsOwnInputEndsInTheCyclicalMessage()
+    Dim ed As GH_DocumentEditor = GrasshopperEditorMenuTests.Editor()
+    Dim p As IGH_Param() = GrasshopperEditorMenuTests.NewChain(ed)
+    Dim canvas As GH_Canvas = GrasshopperEditorMenuTests.Canvas
+    Dim add As IGH_Component = DirectCast(Grasshopper.Instances.ComponentServer.EmitObject(New Guid("D18DB32B-7099-4eea-85C4-8BA675EE8EC3")), IGH_Component)
+    Assert.True(canvas.InstantiateNewObject(add, New PointF(160, 300), True))
+    add.Attributes.PerformLayout()
+    add.Params.Input(0).AddSource(p(0))
+    Dim panel As New GH_Panel()
+    panel.CreateAttributes()
+    panel.Attributes.Pivot = New PointF(400, 300)
+    panel.AddSource(add.Params.Output(0))
+    canvas.Document.AddObject(panel, False)
+    canvas.Document.NewSolution(False)
+    ' The Addition's output dragged onto its own input B.
+    Mouse(canvas, "OnMouseDown", add.Params.Output(0).Attributes.OutputGrip)
+    Mouse(canvas, "OnMouseMove", add.Params.Input(1).Attributes.InputGrip)
+    Mouse(canvas, "OnMouseUp", add.Params.Input(1).Attributes.InputGrip)
+    Assert.Same(add.Params.Output(0), add.Params.Input(1).Sources.Single())
+    ' The expiry ends and the solution after it finds the loop: the component shows the error.
+    Assert.Contains(add.Params.Output(0).RuntimeMessages(GH_RuntimeMessageLevel.Error), Function(m) m.StartsWith("Cyclical data stream detected"))
+    Assert.Equal(GH_RuntimeMessageLevel.Error, add.RuntimeMessageLevel)
+  End Sub
+
+  <Fact>
   Public Sub DoubleClickOnEmptyCanvasOpensTheSearchBoxWhoseEnterPlacesTheChosenComponentThere()
     Dim ed As GH_DocumentEditor = GrasshopperEditorMenuTests.Editor()
     GrasshopperEditorMenuTests.NewChain(ed)

@@ -29,6 +29,8 @@ Namespace Grasshopper.Kernel
         Protected m_Preview As Boolean = True
         ''' <summary>Locked objects take no part in solutions.</summary>
         Private m_locked As Boolean = False
+        ''' <summary>Set while this object expires itself and the objects downstream of it.</summary>
+        Private m_expiring As Boolean = False
 #End Region 'Members
 #Region "Dependencies"
         ''' <summary>Returns true if this object depends on the given potential source.</summary>
@@ -59,10 +61,18 @@ Namespace Grasshopper.Kernel
         ''' then calls the base ExpireSolution method.</summary>
         ''' <param name="bRecompute"></param>
         Public Overrides Sub ExpireSolution(ByVal bRecompute As Boolean)
+            ' A wire that closes a loop leads the expiry back here: an object already being
+            ' expired is not expired again.
+            If m_expiring Then Exit Sub
+            m_expiring = True
             ' ClearData runs first so messages and phase are reset to Blank before downstream
             ' objects and the base class see the expiry.
-            Me.ClearData()
-            Me.ExpireDownStreamObjects()
+            Try
+                Me.ClearData()
+                Me.ExpireDownStreamObjects()
+            Finally
+                m_expiring = False
+            End Try
 
             ' The base call comes last, after this object and its dependents are already cleared.
             MyBase.ExpireSolution(bRecompute)
