@@ -92,6 +92,32 @@ Public Class GrasshopperEditorObjectsTests
   End Sub
 
   <Fact>
+  Public Sub RedoAfterAnUndonePasteGivesBackTheObjectsTheirWiresAndResults()
+    Dim ed As GH_DocumentEditor = M.Editor()
+    NewSum(ed)
+    Dim doc As GH_Document = M.Canvas.Document
+    Dim wires As Func(Of Integer) =
+      Function()
+        Dim diagram As New GH_WireTopologyDiagram()
+        diagram.AppendDiagram(doc)
+        Return diagram.Count
+      End Function
+    Dim sums As Func(Of String) = Function() String.Join(";", doc.Objects.OfType(Of Param_Number)().Select(Function(p) String.Join(",", p.VolatileData.AllData(True))))
+    M.Click(ed, "mnuSelectAll")
+    M.Click(ed, "mnuCopy")
+    M.Click(ed, "mnuPaste")
+    Assert.Equal(8, doc.ObjectCount)
+    Assert.Equal(6, wires())
+    M.Click(ed, "mnuUndo")
+    Assert.Equal(4, doc.ObjectCount)
+    Assert.Equal(3, wires())
+    M.Click(ed, "mnuRedo")
+    Assert.Equal(8, doc.ObjectCount)
+    Assert.Equal(6, wires())
+    Assert.Equal("6.5;6.5", sums())
+  End Sub
+
+  <Fact>
   Public Sub CreateUserObjectWritesTheFileThatTheRibbonThenPlaces()
     Dim ed As GH_DocumentEditor = M.Editor()
     Dim add As IGH_Component = NewSum(ed)

@@ -127,6 +127,11 @@ Namespace Grasshopper.Kernel
                 P.RemoveSource(Me)
             Next
         End Sub
+        ''' <summary>Cuts this parameter loose from its document: its events and its wires both ways.</summary>
+        Public Overrides Sub IsolateObject()
+            MyBase.IsolateObject()
+            SeverAllConnections()
+        End Sub
         ''' <summary>
         ''' The test compares top-level attributes. A source that is an output of a component
         ''' therefore makes this parameter depend on that whole component. It assumes
