@@ -194,22 +194,29 @@ Public Class GrasshopperEditorObjectsTests
     Dim output As Func(Of GH_ColourSwatch, Integer) = Function(s) DirectCast(s.VolatileData.AllData(True).Single(), Grasshopper.Kernel.Types.GH_Colour).Value.ToArgb()
     Assert.Equal(Color.White.ToArgb(), output(swatch))
 
-    ' The menu a right click shows; a click in the picker's colour slice picks a colour.
-    Using menu As New ContextMenuStrip()
-      swatch.AppendMenuItems(menu)
-      menu.Show(M.Canvas, New Point(10, 10))
-      Application.DoEvents()
+    ' A right click on the swatch opens its menu on the canvas.
+    Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+    Dim at As PointF = M.Canvas.Viewport.ProjectPoint(J.Centre(swatch.Attributes.Bounds))
+    Dim right As New MouseEventArgs(MouseButtons.Right, 1, CInt(at.X), CInt(at.Y), 0)
+    GetType(Control).GetMethod("OnMouseDown", flags).Invoke(M.Canvas, {right})
+    GetType(Control).GetMethod("OnMouseUp", flags).Invoke(M.Canvas, {right})
+    Application.DoEvents()
+    ' Mono keeps every tool strip in a list of its tool strip manager, the newest last.
+    Dim strips As Collections.IEnumerable = DirectCast(GetType(ToolStripManager).GetField("toolstrips", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing), Collections.IEnumerable)
+    Dim menu As ContextMenuStrip = strips.Cast(Of WeakReference)().Select(Function(w) w.Target).OfType(Of ContextMenuStrip)().Last(Function(c) c.Visible)
+    Try
+      ' In the menu's picker, the saturation slider dragged all the way right turns white to red.
       Dim picker As GH_ColourPicker = menu.Items.OfType(Of ToolStripControlHost)().Select(Function(h) h.Control).OfType(Of GH_ColourPicker)().Single()
       picker.Refresh()
-      Dim slice As Rectangle = picker.SliceRectangle
-      Dim args As New MouseEventArgs(MouseButtons.Left, 1, slice.X + slice.Width \ 4, slice.Y + slice.Height \ 4, 0)
-      Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
-      GetType(Control).GetMethod("OnMouseDown", flags).Invoke(picker, {args})
-      GetType(Control).GetMethod("OnMouseUp", flags).Invoke(picker, {args})
+      Dim slider As Rectangle = picker.ColourPicker.ChannelBox1
+      Dim y As Integer = slider.Y + slider.Height \ 2
+      GetType(Control).GetMethod("OnMouseDown", flags).Invoke(picker, {New MouseEventArgs(MouseButtons.Left, 1, slider.X + 2, y, 0)})
+      GetType(Control).GetMethod("OnMouseMove", flags).Invoke(picker, {New MouseEventArgs(MouseButtons.Left, 0, slider.Right + 20, y, 0)})
+      GetType(Control).GetMethod("OnMouseUp", flags).Invoke(picker, {New MouseEventArgs(MouseButtons.Left, 1, slider.Right + 20, y, 0)})
+    Finally
       menu.Close()
-      Assert.NotEqual(Color.White.ToArgb(), picker.Colour.ToArgb())
-      Assert.Equal(picker.Colour.ToArgb(), output(swatch))
-    End Using
+    End Try
+    Assert.Equal(Color.FromArgb(255, 0, 0).ToArgb(), output(swatch))
 
     Assert.Equal(output(swatch), output(Reopened(doc).Objects.OfType(Of GH_ColourSwatch)().Single()))
   End Sub

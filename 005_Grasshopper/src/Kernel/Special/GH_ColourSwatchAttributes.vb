@@ -121,8 +121,10 @@ Namespace Grasshopper.Kernel.Special
 
       Dim swatch As GH_ColourSwatch = Me.Owner
       If swatch Is Nothing Then Return GH_ObjectResponse.Ignore
-      ' A click toggles preview visibility only for preview-capable owners. Release is returned in
-      ' every case where an owner exists.
+      ' The right button goes on to the canvas, which opens the swatch's menu.
+      If e.Button <> Windows.Forms.MouseButtons.Left Then Return MyBase.RespondToMouseUp(sender, e)
+      ' A left click toggles preview visibility only for preview-capable owners, and is always
+      ' released.
       If swatch.IsPreviewCapable Then swatch.Hidden = Not swatch.Hidden
       Return GH_ObjectResponse.Release
 
