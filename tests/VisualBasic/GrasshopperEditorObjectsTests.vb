@@ -118,6 +118,27 @@ Public Class GrasshopperEditorObjectsTests
   End Sub
 
   <Fact>
+  Public Sub DisableSelectedLeavesTheRecipientsEmptyUntilEnableSelected()
+    Dim ed As GH_DocumentEditor = M.Editor()
+    Dim add As IGH_Component = NewSum(ed)
+    Dim doc As GH_Document = M.Canvas.Document
+    ' A second recipient of the Addition's result.
+    Dim second As New Param_Number()
+    second.CreateAttributes()
+    second.Attributes.Pivot = New PointF(450, 200)
+    doc.AddObject(second, False)
+    second.AddSource(add.Params.Output(0))
+    M.SelectOnly(doc, add)
+    M.Click(ed, "mnuDisableSelection")
+    Assert.True(add.Locked)
+    Assert.Equal("", Sum(doc))
+    Assert.Equal(0, second.VolatileDataCount)
+    Assert.Equal(GH_RuntimeMessageLevel.Blank, add.RuntimeMessageLevel)
+    M.Click(ed, "mnuEnableSelection")
+    Assert.Equal("6.5", Sum(doc))
+  End Sub
+
+  <Fact>
   Public Sub CreateUserObjectWritesTheFileThatTheRibbonThenPlaces()
     Dim ed As GH_DocumentEditor = M.Editor()
     Dim add As IGH_Component = NewSum(ed)

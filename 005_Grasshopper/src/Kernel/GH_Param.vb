@@ -820,12 +820,17 @@ Namespace Grasshopper.Kernel
             Select Case paramKind
                 Case GH_ParamKind.output
                     ' An output is filled by its owner component, so collecting it means running
-                    ' the owner's collect and compute steps.
+                    ' the owner's collect and compute steps. A disabled owner computes nothing: the
+                    ' output is done, empty, and its other recipients find no cycle here.
                     Dim attr As IGH_DocumentObject = MyBase.m_Attributes.GetTopLevel.DocObject
                     If TypeOf attr Is IGH_ActiveObject Then
                         Dim aO As IGH_ActiveObject = attr
-                        aO.CollectData()
-                        aO.ComputeData()
+                        If aO.Locked Then
+                            Phase = GH_SolutionPhase.Computed
+                        Else
+                            aO.CollectData()
+                            aO.ComputeData()
+                        End If
                     Else
                         ASSERT_Util.ASSERT(New Guid("{19EB3179-D525-4e49-B803-A43CAC3338EE}"), "Unhandled GH_ActiveObject found at attribute toplevel.")
                     End If
