@@ -255,6 +255,20 @@ namespace Tests
     }
 
     [Fact]
+    public void PythonCompletionListsTheTypesOfAnImportedHostNamespace()
+    {
+      var path = Script("geometry.py", "#! python 3\nimport Rhino.Geometry as rg\n");
+      m_registry.RunLine("-ScriptEditor " + path);
+      var ed = RCE.Editors.Single().ActiveState.ActiveCode.Control;
+      ed.CaretIndex = ed.Text.Length;
+
+      Type(ed, "rg.");
+      WaitFor(() => ed.HasCompletions);
+      Assert.Contains(ed.CompletionItems, i => i.label == "Point3d" && i.kind == "Class");
+      Assert.Contains(ed.CompletionItems, i => i.label == "Circle");
+    }
+
+    [Fact]
     public void TabIndentsWithSpacesUntilToggledToTabs()
     {
       var path = Script("indent.py", "#! python 3\nif True:\n");

@@ -38,6 +38,10 @@ namespace Rhino.Runtime.Code.Languages.Python
 
       var infos = new List<CompletionInfo>();
       using (Py.GIL())
+      {
+        // A .NET namespace lists its types only once its names are loaded, as reading __all__ does.
+        if (value.GetPythonType().Name == "ModuleObject")
+          value.GetAttr("__all__").Dispose();
         foreach (PyObject name in value.Dir())
         {
           string member = name.ToString();
@@ -47,6 +51,7 @@ namespace Rhino.Runtime.Code.Languages.Python
           using (var attr = value.GetAttr(member, PyObject.None))
             infos.Add(new CompletionInfo(member, ToKind(attr)));
         }
+      }
       return infos;
     }
 
