@@ -141,6 +141,19 @@ namespace Tests
     }
 
     [Fact]
+    public void PythonScriptImportsTheModuleBesideIt()
+    {
+      Script("helper.py", "def twice(x):\n    return 2 * x\n");
+      var path = Script("main.py", "#! python 3\nimport os\nimport helper\nprint(helper.twice(21), os.path.basename(__file__))\n");
+      m_registry.RunLine("-ScriptEditor " + path);
+      var rce = RCE.Editors.Single();
+
+      Assert.True(rce.Execute("editor.runCode"));
+
+      Assert.Equal("42 main.py", rce.Console.Output.Trim());
+    }
+
+    [Fact]
     public void FindAndReplaceWorksOnTheScriptText()
     {
       m_registry.RunLine("ScriptEditor");

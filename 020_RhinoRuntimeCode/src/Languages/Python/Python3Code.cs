@@ -98,6 +98,13 @@ namespace Rhino.Runtime.Code.Languages.Python
         foreach (var name in context.Inputs.Parameters)
           scope.Set(name, context.Inputs.Get(name));
 
+        // A script file runs as Python runs one: it knows its path and imports the modules beside it.
+        if (Uri is { IsFile: true })
+        {
+          scope.Set("__file__", ScriptPath);
+          scope.Exec("import sys, os\nif os.path.dirname(__file__) not in sys.path: sys.path.insert(0, os.path.dirname(__file__))\ndel sys, os\n");
+        }
+
         TraceRun(m_tracer, context, new ExecFrameId(ScriptPath), () => scope.Execute(m_compiled));
 
         foreach (var name in context.Outputs.Parameters)
