@@ -459,6 +459,19 @@ namespace Tests
     }
 
     [Fact]
+    public void CurvePlaneOfASavedDocumentGivesTheEndsOfAnEdgeLyingOnThePlane()
+    {
+      // The polyline's first edge lies on the plane: one overlap, given by its two ends.
+      var c = Place(CurvePlane);
+      Set(c, 0, new PolylineCurve(new[] { new Point3d(0, 0, 0), new Point3d(4, 0, 0), new Point3d(4, 3, 1) }));
+      Set(c, 1, Plane.WorldXY);
+      var points = Values(Opened(Solved(c.OnPingDocument()), c), 0).Cast<Point3d>().ToArray();
+      Assert.Equal(2, points.Length);
+      Assert.Equal(0.0, points[0].DistanceTo(new Point3d(0, 0, 0)), 6);
+      Assert.Equal(0.0, points[1].DistanceTo(new Point3d(4, 0, 0)), 6);
+    }
+
+    [Fact]
     public void ClampRestrictsNumbersPointsAndTextAndRefusesOtherItems()
     {
       var domain = new Interval(0, 2.5);

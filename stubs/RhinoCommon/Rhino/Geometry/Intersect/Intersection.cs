@@ -189,7 +189,7 @@ namespace Rhino.Geometry.Intersect
       intersectionCircle = new Circle(new Plane(center, v), Math.Sqrt(h2));
       return SphereSphereIntersection.Circle;
     }
-    /// <summary>Where the curve crosses the plane: sign changes of the sampled distance, refined by bisection.</summary>
+    /// <summary>Where the curve crosses the plane: sign changes of the sampled distance, refined by bisection; a stretch lying on the plane is one overlap.</summary>
     /// <summary>Where the curve crosses the brep's planar faces (curve parameters, in order); other faces are not modelled.</summary>
     public static bool CurveBrep(Curve curve, Brep brep, double tolerance, double angleTolerance, out double[] t)
     {
@@ -219,12 +219,33 @@ namespace Rhino.Geometry.Intersect
       var d = curve.Domain;
       const int n = 512;
       var events = new System.Collections.Generic.List<IntersectionEvent>();
+      // A run of samples lying on the plane is one overlap; a lone sample on it is a point. Its ends
+      // are bisected to where the curve leaves the plane by more than the run's own samples do.
+      double runStart = double.NaN, runEnd = double.NaN, runOff = double.NaN, runGap = 0;
+      System.Func<double, double, double> edge = (off, at) =>
+      {
+        double limit = Math.Min(tolerance, 2 * runGap + RhinoMath.SqrtEpsilon);
+        for (int k = 0; k < 60; k++) { double m = 0.5 * (off + at); if (Math.Abs(plane.DistanceTo(curve.PointAt(m))) <= limit) at = m; else off = m; }
+        return at;
+      };
+      System.Action<double> close = off =>
+      {
+        if (double.IsNaN(runStart)) return;
+        if (runEnd > runStart) AddOverlap(events, curve, double.IsNaN(runOff) ? runStart : edge(runOff, runStart), double.IsNaN(off) ? runEnd : edge(off, runEnd), plane);
+        else Add(events, curve, runStart, plane);
+        runStart = runEnd = double.NaN; runGap = 0;
+      };
       double prevT = d.T0, prevD = plane.DistanceTo(curve.PointAt(prevT));
+      if (Math.Abs(prevD) <= tolerance) { runStart = runEnd = prevT; runGap = Math.Abs(prevD); }
       for (int i = 1; i <= n; i++)
       {
         double t = d.ParameterAt((double)i / n), dist = plane.DistanceTo(curve.PointAt(t));
-        if (Math.Abs(prevD) <= tolerance && (events.Count == 0 || Math.Abs(events[events.Count - 1].ParameterA - prevT) > 1e-12))
-          Add(events, curve, prevT, plane);
+        if (Math.Abs(dist) <= tolerance)
+        {
+          if (double.IsNaN(runStart)) { runStart = t; runOff = prevT; }
+          runEnd = t; runGap = Math.Max(runGap, Math.Abs(dist));
+        }
+        else if (!double.IsNaN(runStart)) close(t);
         else if (prevD * dist < 0)
         {
           double a = prevT, b = t, da = prevD;
@@ -233,7 +254,7 @@ namespace Rhino.Geometry.Intersect
         }
         prevT = t; prevD = dist;
       }
-      if (Math.Abs(prevD) <= tolerance && (events.Count == 0 || Math.Abs(events[events.Count - 1].ParameterA - prevT) > 1e-12)) Add(events, curve, prevT, plane);
+      close(double.NaN);
       return new CurveIntersections(events);
     }
     /// <summary>Points where the curve crosses the surface: sign changes of the distance along the surface normal between curve samples, refined by bisection, kept where the foot point lies on the surface (and, for a face, inside it).</summary>
@@ -281,6 +302,13 @@ namespace Rhino.Geometry.Intersect
       var p = curve.PointAt(t);
       plane.ClosestParameter(p, out double u, out double v);
       events.Add(new IntersectionEvent { PointA = p, PointA2 = p, PointB = plane.PointAt(u, v), PointB2 = plane.PointAt(u, v), ParameterA = t, ParameterB = u, OverlapA = new Interval(t, t), OverlapB = new Interval(u, v) });
+    }
+    static void AddOverlap(System.Collections.Generic.List<IntersectionEvent> events, Curve curve, double t0, double t1, Plane plane)
+    {
+      Point3d p = curve.PointAt(t0), q = curve.PointAt(t1);
+      plane.ClosestParameter(p, out double u0, out double v0);
+      plane.ClosestParameter(q, out double u1, out double v1);
+      events.Add(new IntersectionEvent { IsOverlap = true, PointA = p, PointA2 = q, PointB = plane.PointAt(u0, v0), PointB2 = plane.PointAt(u1, v1), ParameterA = t0, ParameterB = u0, OverlapA = new Interval(t0, t1), OverlapB = new Interval(u0, u1) });
     }
     /// <summary>Points where the curve crosses itself, found between the non-adjacent segments of its sampled polyline.</summary>
     public static CurveIntersections CurveSelf(Curve curve, double tolerance)
