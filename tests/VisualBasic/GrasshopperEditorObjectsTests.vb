@@ -242,6 +242,31 @@ Public Class GrasshopperEditorObjectsTests
     Assert.Equal(output(swatch), output(Reopened(doc).Objects.OfType(Of GH_ColourSwatch)().Single()))
   End Sub
   <Fact>
+  Public Sub GraftInTheMenuOfAParameterGivesEachOfItsItemsABranch()
+    Dim p As IGH_Param() = M.NewChain(M.Editor())
+    M.Canvas.Document.Enabled = True
+    Assert.Equal("{0}", p(1).VolatileData.Paths.Single().ToString())
+    ' A right click on the middle number opens its menu on the canvas; its Graft item is clicked.
+    p(1).Attributes.ExpireLayout()
+    p(1).Attributes.PerformLayout()
+    Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+    Dim at As PointF = M.Canvas.Viewport.ProjectPoint(J.Centre(p(1).Attributes.Bounds))
+    Dim right As New MouseEventArgs(MouseButtons.Right, 1, CInt(at.X), CInt(at.Y), 0)
+    GetType(Control).GetMethod("OnMouseDown", flags).Invoke(M.Canvas, {right})
+    GetType(Control).GetMethod("OnMouseUp", flags).Invoke(M.Canvas, {right})
+    Application.DoEvents()
+    Dim strips As Collections.IEnumerable = DirectCast(GetType(ToolStripManager).GetField("toolstrips", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing), Collections.IEnumerable)
+    Dim menu As ContextMenuStrip = strips.Cast(Of WeakReference)().Select(Function(w) w.Target).OfType(Of ContextMenuStrip)().Last(Function(c) c.Visible)
+    Try
+      menu.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = "Graft").PerformClick()
+    Finally
+      menu.Close()
+    End Try
+    ' The number and the one it feeds hold the item in a branch of its own.
+    Assert.Equal("{0:0}", p(1).VolatileData.Paths.Single().ToString())
+    Assert.Equal("{0:0}", p(2).VolatileData.Paths.Single().ToString())
+  End Sub
+  <Fact>
   Public Sub APanelFedByAWireShowsTheWireOnTheCanvas()
     Dim p As IGH_Param() = M.NewChain(M.Editor())
     Dim panel As New GH_Panel()

@@ -330,19 +330,27 @@ Namespace Grasshopper.Kernel
         End Property
 #End Region
 #Region "Popup Menu"
-        Public Overrides Sub Menu_AppendDerivedItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
-            ' Outputs are filled by their owner, so disconnect and flatten items are not offered
+        ''' <summary>
+        ''' The base menu items of a parameter: wire display, wires and the data-tree options.
+        ''' Parameters with a menu of their own replace them.
+        ''' </summary>
+        Public Overrides Sub AppendAdditionalMenuItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
+            ' Outputs are filled by their owner, so wire and data-tree items are not offered
             ' for them.
             Select Case Me.Kind()
                 Case GH_ParamKind.output
                     Return
                 Case Else
+                    Menu_AppendWireDisplay(iMenu)
                     Menu_AppendDisconnectAll(iMenu)
                     Menu_AppendDisconnectIndividual(iMenu)
                     Menu_AppendConnectSources(iMenu)
                     Menu_AppendConnectRecipients(iMenu)
                     Menu_AppendSeparator(iMenu)
+                    Menu_AppendReverseParameter(iMenu)
                     Menu_AppendFlattenParameter(iMenu)
+                    Menu_AppendGraftParameter(iMenu)
+                    Menu_AppendSimplifyParameter(iMenu)
                     Menu_AppendSeparator(iMenu)
             End Select
         End Sub
