@@ -267,6 +267,32 @@ Public Class GrasshopperEditorObjectsTests
     Assert.Equal("{0:0}", p(2).VolatileData.Paths.Single().ToString())
   End Sub
   <Fact>
+  Public Sub NumberSliderInTheMenuOfANumberPlacesTheSliderLeftOfItAndFeedsIt()
+    Dim p As IGH_Param() = M.NewChain(M.Editor())
+    p(0).Attributes.ExpireLayout()
+    p(0).Attributes.PerformLayout()
+    ' A right click on the first number opens its menu on the canvas; its Number Slider item is clicked.
+    Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+    Dim at As PointF = M.Canvas.Viewport.ProjectPoint(J.Centre(p(0).Attributes.Bounds))
+    Dim right As New MouseEventArgs(MouseButtons.Right, 1, CInt(at.X), CInt(at.Y), 0)
+    GetType(Control).GetMethod("OnMouseDown", flags).Invoke(M.Canvas, {right})
+    GetType(Control).GetMethod("OnMouseUp", flags).Invoke(M.Canvas, {right})
+    Application.DoEvents()
+    Dim strips As Collections.IEnumerable = DirectCast(GetType(ToolStripManager).GetField("toolstrips", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing), Collections.IEnumerable)
+    Dim menu As ContextMenuStrip = strips.Cast(Of WeakReference)().Select(Function(w) w.Target).OfType(Of ContextMenuStrip)().Last(Function(c) c.Visible)
+    Try
+      menu.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = "Number Slider").PerformClick()
+    Finally
+      menu.Close()
+    End Try
+    ' The slider feeds the number and lies wholly left of it, level with it, covering nothing.
+    Dim slider As GH_NumberSlider = DirectCast(p(0).Sources.Single(), GH_NumberSlider)
+    slider.Attributes.PerformLayout()
+    Dim box As RectangleF = slider.Attributes.Bounds
+    Assert.True(box.Right < p(0).Attributes.Bounds.Left, box.ToString())
+    Assert.InRange(box.Top + 0.5F * box.Height - p(0).Attributes.Pivot.Y, -1.0F, 1.0F)
+  End Sub
+  <Fact>
   Public Sub APanelFedByAWireShowsTheWireOnTheCanvas()
     Dim p As IGH_Param() = M.NewChain(M.Editor())
     Dim panel As New GH_Panel()

@@ -471,6 +471,12 @@ Namespace Grasshopper.Kernel
             source.CreateAttributes()
             source.Attributes.Pivot = New PointF(Attributes.Bounds.Left - 120, Attributes.Pivot.Y)
             source.Attributes.ExpireLayout()
+            ' Sliders and lists lay out from their pivot rightwards: the laid-out object is moved
+            ' so that its right edge ends 95 left of this parameter, its middle level with it.
+            source.Attributes.PerformLayout()
+            Dim box As RectangleF = source.Attributes.Bounds
+            source.Attributes.Pivot += New SizeF(Attributes.Bounds.Left - 95 - box.Right, Attributes.Pivot.Y - (box.Top + 0.5F * box.Height))
+            source.Attributes.ExpireLayout()
             doc.AddObject(source, False)
             AddSource(source)
             Return True
