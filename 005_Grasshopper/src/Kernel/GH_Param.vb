@@ -330,19 +330,27 @@ Namespace Grasshopper.Kernel
         End Property
 #End Region
 #Region "Popup Menu"
-        Public Overrides Sub Menu_AppendDerivedItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
-            ' Outputs are filled by their owner, so disconnect and flatten items are not offered
+        ''' <summary>
+        ''' The base menu items of a parameter: wire display, wires and the data-tree options.
+        ''' Parameters with a menu of their own replace them.
+        ''' </summary>
+        Public Overrides Sub AppendAdditionalMenuItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
+            ' Outputs are filled by their owner, so wire and data-tree items are not offered
             ' for them.
             Select Case Me.Kind()
                 Case GH_ParamKind.output
                     Return
                 Case Else
+                    Menu_AppendWireDisplay(iMenu)
                     Menu_AppendDisconnectAll(iMenu)
                     Menu_AppendDisconnectIndividual(iMenu)
                     Menu_AppendConnectSources(iMenu)
                     Menu_AppendConnectRecipients(iMenu)
                     Menu_AppendSeparator(iMenu)
+                    Menu_AppendReverseParameter(iMenu)
                     Menu_AppendFlattenParameter(iMenu)
+                    Menu_AppendGraftParameter(iMenu)
+                    Menu_AppendSimplifyParameter(iMenu)
                     Menu_AppendSeparator(iMenu)
             End Select
         End Sub
@@ -462,6 +470,12 @@ Namespace Grasshopper.Kernel
             If doc Is Nothing OrElse source Is Nothing OrElse Attributes Is Nothing Then Return False
             source.CreateAttributes()
             source.Attributes.Pivot = New PointF(Attributes.Bounds.Left - 120, Attributes.Pivot.Y)
+            source.Attributes.ExpireLayout()
+            ' Sliders and lists lay out from their pivot rightwards: the laid-out object is moved
+            ' so that its right edge ends 95 left of this parameter, its middle level with it.
+            source.Attributes.PerformLayout()
+            Dim box As RectangleF = source.Attributes.Bounds
+            source.Attributes.Pivot += New SizeF(Attributes.Bounds.Left - 95 - box.Right, Attributes.Pivot.Y - (box.Top + 0.5F * box.Height))
             source.Attributes.ExpireLayout()
             doc.AddObject(source, False)
             AddSource(source)
