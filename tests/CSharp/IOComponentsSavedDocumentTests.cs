@@ -246,6 +246,31 @@ namespace Tests
     }
 
     [Fact]
+    public void ImportContentOfASavedDocumentSaysItsFileIsNotImportedYet()
+    {
+      var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "model-" + System.Guid.NewGuid().ToString("N") + ".3dm");
+      try
+      {
+        var model = new Rhino.FileIO.File3dm();
+        model.Objects.AddPoint(new Point3d(1, 2, 3));
+        Assert.True(model.Write(file, 8));
+        var import = Place(ImportModel);
+        Set(import, Input(import, "File Path"), file);
+        // The message is of the Blank level: the solution ran to its end, none of it in a dialog.
+        var opened = System.Threading.Tasks.Task.Run(() => Opened(Solved(import.OnPingDocument()), import));
+        Assert.True(opened.Wait(System.TimeSpan.FromSeconds(60)));
+        var message = $"File '{file}' is not imported.{System.Environment.NewLine}Use the 'Import' button to effectively import";
+        Assert.Equal(message, Messages(opened.Result, GH_RuntimeMessageLevel.Blank));
+        Assert.Equal(GH_RuntimeMessageLevel.Blank, opened.Result.RuntimeMessageLevel);
+        // A new solution clears it with the others before saying it again.
+        opened.Result.ExpireSolution(false);
+        opened.Result.OnPingDocument().NewSolution(false);
+        Assert.Equal(message, Messages(opened.Result, GH_RuntimeMessageLevel.Blank));
+      }
+      finally { System.IO.File.Delete(file); }
+    }
+
+    [Fact]
     public void ContentViewerOfASavedDocumentShowsItsNumber()
     {
       var doc = new GH_Document();

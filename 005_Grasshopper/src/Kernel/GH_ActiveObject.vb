@@ -23,6 +23,8 @@ Namespace Grasshopper.Kernel
         Protected m_RuntimeErrors As New List(Of String)
         ''' <summary>List of ""Remark"" RuntimeMessages after last solution</summary>
         Protected m_RuntimeRemarks As New List(Of String)
+        ''' <summary>List of ""Blank"" RuntimeMessages after last solution</summary>
+        Protected m_RuntimeBlanks As New List(Of String)
         ''' <summary>Turn this on if you intend to have a mutable ""nickname"".</summary>
         Private m_mutable_nickname As Boolean = True
         ''' <summary>Represents the underlying "preview" flag.</summary>
@@ -138,6 +140,7 @@ Namespace Grasshopper.Kernel
             m_RuntimeWarnings.Clear()
             m_RuntimeErrors.Clear()
             m_RuntimeRemarks.Clear()
+            m_RuntimeBlanks.Clear()
             m_expirationTriggers = Nothing
         End Sub
         ''' <summary>Adds a new runtime message of a specified type.</summary>
@@ -151,9 +154,7 @@ Namespace Grasshopper.Kernel
 
             Select Case Type
                 Case GH_RuntimeMessageLevel.Blank
-                    ' Blank is not a storable level; it triggers an assertion and the message is
-                    ' not kept. Levels outside these cases are also ignored.
-                    ASSERT_Util.ASSERT(New Guid("{76E32846-2F2B-4cae-BFF0-5459FC43061A}"), "RuntimeMessageLevel.Blank is not a valid flag when adding messages")
+                    Me.m_RuntimeBlanks.Add(Message)
                 Case GH_RuntimeMessageLevel.Remark
                     Me.m_RuntimeRemarks.Add(Message)
                 Case GH_RuntimeMessageLevel.Warning
@@ -177,6 +178,8 @@ Namespace Grasshopper.Kernel
                     Return m_RuntimeWarnings.AsReadOnly()
                 Case GH_RuntimeMessageLevel.Remark
                     Return m_RuntimeRemarks.AsReadOnly()
+                Case GH_RuntimeMessageLevel.Blank
+                    Return m_RuntimeBlanks.AsReadOnly()
                 Case Else
                     Return New List(Of String)().AsReadOnly()
             End Select
