@@ -38,6 +38,8 @@ namespace Tests
     const string CheckerTexture = "{e7a2e1e0-779f-4b43-bc99-04b102d31ec4}";
     const string TextureEvaluator = "{9834dbb0-5d3c-4c50-ae4f-2b52097b949d}";
     const string SaveTextureImage = "{e5533f6d-ccd4-409f-b53c-53c1599a9564}";
+    const string ExportTexture = "{027b6e09-76ad-4ff0-a1ac-9be8fda0337a}";
+    const string ImportTexture = "{FA9D5393-AE6F-4CDE-B131-045F036CDA7D}";
 
     /// <summary>A Bake Content component with its Bake input added and set, baking what the source gives.</summary>
     static IGH_Component Baking(IGH_Component source)
@@ -381,6 +383,35 @@ namespace Tests
           Assert.Equal(System.Drawing.Color.Red.ToArgb(), image.GetPixel(0, 47).ToArgb());
           Assert.Equal(System.Drawing.Color.Blue.ToArgb(), image.GetPixel(63, 47).ToArgb());
         }
+      }
+      finally { System.IO.File.Delete(file); }
+    }
+
+    [Fact]
+    public void CheckerTextureExportedByASavedDocumentIsImportedByAnotherAsAChecker()
+    {
+      var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "checker-" + System.Guid.NewGuid().ToString("N") + ".rtex");
+      try
+      {
+        var checker = PlaceAll(CheckerTexture);
+        Set(checker, Input(checker, "Name"), "IO_Checker");
+        Set(checker, Input(checker, "Colour 1"), new GH_Colour(System.Drawing.Color.Red));
+        Set(checker, Input(checker, "Colour 2"), new GH_Colour(System.Drawing.Color.Blue));
+        var export = PlaceAll(ExportTexture, checker.OnPingDocument());
+        Wire(export, "Texture", checker);
+        Set(export, Input(export, "File Path"), file);
+        Set(export, Input(export, "Export"), true);
+        Assert.Equal("", Problems(Opened(Solved(checker.OnPingDocument()), export)));
+
+        var import = PlaceAll(ImportTexture);
+        Set(import, Input(import, "File Path"), file);
+        var evaluate = PlaceAll(TextureEvaluator, import.OnPingDocument());
+        Wire(evaluate, "Texture", import);
+        Set(evaluate, Input(evaluate, "UVW"), new Point3d(0.1, 0.1, 0), new Point3d(0.6, 0.1, 0));
+        var opened = Opened(Solved(import.OnPingDocument()), evaluate);
+        Assert.Equal("", Problems(opened));
+        var colours = Values(opened, evaluate.Params.IndexOfOutputParam("Colour")).Cast<System.Drawing.Color>();
+        Assert.Equal(new[] { System.Drawing.Color.Red.ToArgb(), System.Drawing.Color.Blue.ToArgb() }, colours.Select(x => x.ToArgb()));
       }
       finally { System.IO.File.Delete(file); }
     }

@@ -1,5 +1,5 @@
 // Stand-in for the host's render content (materials, textures, environments): named fields and
-// child contents in named slots, kept in memory; XML holds the name, notes, tags and fields.
+// child contents in named slots, kept in memory; XML holds the type, name, notes, tags and fields.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -314,11 +314,13 @@ namespace Rhino.Render
     static RenderContent FromXml(XElement e)
     {
       RenderContent c;
+      // The content keeps the kind (checker, glass...) its type id names.
+      var typed = Guid.TryParse((string)e.Attribute("type-id"), out var type) && type != Guid.Empty;
       switch (e.Name.LocalName)
       {
-        case "material": c = new BasicRenderMaterial(); break;
-        case "texture": c = new BasicRenderTexture(); break;
-        case "environment": c = new BasicRenderEnvironment(); break;
+        case "material": c = typed ? new BasicRenderMaterial { m_type_id = type } : new BasicRenderMaterial(); break;
+        case "texture": c = typed ? new BasicRenderTexture { m_type_id = type } : new BasicRenderTexture(); break;
+        case "environment": c = typed ? new BasicRenderEnvironment { m_type_id = type } : new BasicRenderEnvironment(); break;
         default: return null;
       }
       c.Name = (string)e.Attribute("name") ?? ""; c.Notes = (string)e.Attribute("notes") ?? ""; c.Tags = (string)e.Attribute("tags") ?? "";
