@@ -417,6 +417,32 @@ namespace Tests
     }
 
     [Fact]
+    public void ImportTextureOfASavedDocumentReadsAnImageFileAsATextureNamedAfterIt()
+    {
+      var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "brick-" + System.Guid.NewGuid().ToString("N") + ".png");
+      using (var image = new System.Drawing.Bitmap(40, 20))
+      {
+        using (var g = System.Drawing.Graphics.FromImage(image)) { g.Clear(System.Drawing.Color.Red); g.FillRectangle(System.Drawing.Brushes.Blue, 20, 0, 20, 20); }
+        image.Save(file, System.Drawing.Imaging.ImageFormat.Png);
+      }
+      try
+      {
+        var import = PlaceAll(ImportTexture);
+        Set(import, Input(import, "File Path"), file);
+        var evaluate = PlaceAll(TextureEvaluator, import.OnPingDocument());
+        Wire(evaluate, "Texture", import);
+        Set(evaluate, Input(evaluate, "UVW"), new Point3d(0.25, 0.5, 0), new Point3d(0.75, 0.5, 0));
+        var opened = Solved(import.OnPingDocument());
+        Assert.Equal("", Problems(Opened(opened, import)) + Problems(Opened(opened, evaluate)));
+        var texture = (Grasshopper.Rhinoceros.Render.ModelRenderTexture)Opened(opened, import).Params.Output[0].VolatileData.AllData(true).Single();
+        Assert.Equal(System.IO.Path.GetFileNameWithoutExtension(file), texture.Name.ToString());
+        var colours = Values(Opened(opened, evaluate), evaluate.Params.IndexOfOutputParam("Colour")).Cast<System.Drawing.Color>();
+        Assert.Equal(new[] { System.Drawing.Color.Red.ToArgb(), System.Drawing.Color.Blue.ToArgb() }, colours.Select(x => x.ToArgb()));
+      }
+      finally { System.IO.File.Delete(file); }
+    }
+
+    [Fact]
     public void PrintWidthInputOfASavedDocumentNamesItsTypeWhenEmpty()
     {
       var c = PlaceAll(PrintWidth);

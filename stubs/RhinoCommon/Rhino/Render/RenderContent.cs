@@ -374,11 +374,18 @@ namespace Rhino.Render
       catch (System.IO.IOException) { return false; }
       catch (UnauthorizedAccessException) { return false; }
     }
-    /// <summary>Loads content saved as XML by this program; other file formats are not read.</summary>
+    /// <summary>Loads content saved as XML by this program; an image file becomes a bitmap texture of it (without a name); other file formats are not read.</summary>
     public static RenderContent LoadFromFile(string filename)
     {
       if (!System.IO.File.Exists(filename)) return null;
-      return FromXml(System.IO.File.ReadAllText(filename));
+      var content = FromXml(System.IO.File.ReadAllText(filename));
+      if (content != null) return content;
+      try { using (System.Drawing.Image.FromFile(filename)) { } }
+      catch (OutOfMemoryException) { return null; }
+      catch (ArgumentException) { return null; }
+      var texture = new BasicRenderTexture();
+      texture.Fields.Set("filename", filename);
+      return texture;
     }
 
     /// <summary>The content with the id in the document's material, texture and environment tables, children included.</summary>
