@@ -287,6 +287,9 @@ Public Class Galapagos_NumericSettingsUI
     Private Sub RuntimeLimit_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles RuntimeLimit.CheckedChanged
         RuntimeHours.Enabled = RuntimeLimit.Checked
         RuntimeMinutes.Enabled = RuntimeLimit.Checked
+        If Not (m_settings Is Nothing) Then
+            m_settings.UseRuntimeLimit = RuntimeLimit.Checked
+        End If
     End Sub
 
     Private Sub RuntimeHours_ValueChanged(sender As Object, e As GH_DigitScrollerEventArgs) Handles RuntimeHours.ValueChanged

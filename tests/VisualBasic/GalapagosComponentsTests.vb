@@ -184,6 +184,29 @@ Public Class GalapagosComponentsTests
   End Sub
 
   <Fact>
+  Public Sub RuntimeLimitTickedInTheOptionsIsKeptByOK()
+    Dim m As New Model("x")
+    Assert.False(m.Galapagos.Settings.UseRuntimeLimit)
+    Dim editor As New GalapagosEditor()
+    editor.SetOwner(m.Galapagos)
+    editor.Show()
+    Try
+      Application.DoEvents()
+      ' The Enable box of Runtime Limit is clicked, then OK.
+      Dim box As CheckBox = DirectCast(editor.Controls.Find("RuntimeLimit", True).Single(), CheckBox)
+      Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.Instance Or BindingFlags.NonPublic)
+      For Each msg As Integer In {&H201, &H202}
+        wndProc.Invoke(box, {Message.Create(box.Handle, msg, New IntPtr(1), New IntPtr(5 << 16 Or 5))})
+      Next
+      Assert.True(box.Checked)
+      DirectCast(editor.Controls.Find("DialogOK", True).Single(), Button).PerformClick()
+    Finally
+      editor.Close()
+    End Try
+    Assert.True(m.Galapagos.Settings.UseRuntimeLimit)
+  End Sub
+
+  <Fact>
   Public Sub GenePoolMenuEditsItsRangeAndRandomizesWithinIt()
     Dim document As New GH_Document() With {.Enabled = True}
     Dim pool As GalapagosGeneListObject = DirectCast(s_server.EmitObject(New Guid("{21553C44-EA62-475e-A8BB-62B2A3EE5CA5}")), GalapagosGeneListObject)
