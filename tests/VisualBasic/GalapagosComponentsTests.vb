@@ -173,7 +173,8 @@ Public Class GalapagosComponentsTests
       timer.Start()
       Dim item As Func(Of String, ToolStripItem) = Function(name) DirectCast(GetType(GalapagosEditor).GetProperty(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(editor), ToolStripItem)
       DirectCast(item("StartSolver"), ToolStripSplitButton).PerformButtonClick()
-      Assert.Equal("Phenotype parameter could not be found", message)
+      ' The assert may put one of its rare jokes in a line before the message.
+      Assert.EndsWith("Phenotype parameter could not be found", message)
       Assert.True(item("StartSolver").Enabled)
       Assert.False(item("SolverStop").Enabled)
     Finally
