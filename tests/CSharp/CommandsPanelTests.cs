@@ -60,10 +60,11 @@ namespace Tests
     {
       using (var s = new CommandsTests.Session())
       {
-        // The command answers notification changes on the thread that made it, the host's main
-        // thread; this test's thread stands for it (another test's thread may have made it).
-        typeof(Commands.Commands.NotificationsCommand).GetField("_mainThreadId", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static)
-          .SetValue(null, System.Threading.Thread.CurrentThread.ManagedThreadId);
+        // The command and its modal queue watcher answer notification changes on the thread that made
+        // them, the host's main thread; this test's thread stands for it (another test's thread may have made them).
+        foreach (var type in new[] { typeof(Commands.Commands.NotificationsCommand), typeof(Commands.UI.ModalQueueWatcher) })
+          type.GetField("_mainThreadId", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static)
+            .SetValue(null, System.Threading.Thread.CurrentThread.ManagedThreadId);
         var id = Commands.UI.NotificationsPanel.PanelId;
         s.Run("Notifications Hide");
         Assert.False(Rhino.UI.Panels.IsPanelVisible(id));
