@@ -352,13 +352,28 @@ namespace Tests
       Assert.Equal(true, Output(opened, "Use Document Sun"));
     }
   
-    [Fact]
-    public void CheckerTextureOfASavedDocumentIsEvaluatedAndSavedAsAnImage()
+    /// <summary>A Checker texture of red and blue cells.</summary>
+    static IGH_Component RedBlueChecker()
     {
       var checker = PlaceAll(CheckerTexture);
       Set(checker, Input(checker, "Name"), "IO_Checker");
       Set(checker, Input(checker, "Colour 1"), new GH_Colour(System.Drawing.Color.Red));
       Set(checker, Input(checker, "Colour 2"), new GH_Colour(System.Drawing.Color.Blue));
+      return checker;
+    }
+
+    static readonly int[] RedThenBlue = { System.Drawing.Color.Red.ToArgb(), System.Drawing.Color.Blue.ToArgb() };
+
+    /// <summary>The colours a solved Texture Evaluator gives, as ARGB values.</summary>
+    static int[] Colours(IGH_Component evaluate)
+    {
+      return Values(evaluate, evaluate.Params.IndexOfOutputParam("Colour")).Cast<System.Drawing.Color>().Select(x => x.ToArgb()).ToArray();
+    }
+
+    [Fact]
+    public void CheckerTextureOfASavedDocumentIsEvaluatedAndSavedAsAnImage()
+    {
+      var checker = RedBlueChecker();
       var evaluate = PlaceAll(TextureEvaluator, checker.OnPingDocument());
       Wire(evaluate, "Texture", checker);
       Set(evaluate, Input(evaluate, "UVW"), new Point3d(0.1, 0.1, 0), new Point3d(0.6, 0.1, 0));
@@ -374,8 +389,7 @@ namespace Tests
         var opened = Solved(checker.OnPingDocument());
         Assert.Equal("", Problems(Opened(opened, evaluate)) + Problems(Opened(opened, save)));
         // The cells are half a unit wide: (0.1, 0.1) lies in the first colour's cell, (0.6, 0.1) in the second's.
-        var colours = Values(Opened(opened, evaluate), evaluate.Params.IndexOfOutputParam("Colour")).Cast<System.Drawing.Color>();
-        Assert.Equal(new[] { System.Drawing.Color.Red.ToArgb(), System.Drawing.Color.Blue.ToArgb() }, colours.Select(x => x.ToArgb()));
+        Assert.Equal(RedThenBlue, Colours(Opened(opened, evaluate)));
         using (var image = new System.Drawing.Bitmap(file))
         {
           Assert.Equal(new System.Drawing.Size(64, 48), image.Size);
@@ -393,10 +407,7 @@ namespace Tests
       var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "checker-" + System.Guid.NewGuid().ToString("N") + ".rtex");
       try
       {
-        var checker = PlaceAll(CheckerTexture);
-        Set(checker, Input(checker, "Name"), "IO_Checker");
-        Set(checker, Input(checker, "Colour 1"), new GH_Colour(System.Drawing.Color.Red));
-        Set(checker, Input(checker, "Colour 2"), new GH_Colour(System.Drawing.Color.Blue));
+        var checker = RedBlueChecker();
         var export = PlaceAll(ExportTexture, checker.OnPingDocument());
         Wire(export, "Texture", checker);
         Set(export, Input(export, "File Path"), file);
@@ -410,8 +421,7 @@ namespace Tests
         Set(evaluate, Input(evaluate, "UVW"), new Point3d(0.1, 0.1, 0), new Point3d(0.6, 0.1, 0));
         var opened = Opened(Solved(import.OnPingDocument()), evaluate);
         Assert.Equal("", Problems(opened));
-        var colours = Values(opened, evaluate.Params.IndexOfOutputParam("Colour")).Cast<System.Drawing.Color>();
-        Assert.Equal(new[] { System.Drawing.Color.Red.ToArgb(), System.Drawing.Color.Blue.ToArgb() }, colours.Select(x => x.ToArgb()));
+        Assert.Equal(RedThenBlue, Colours(opened));
       }
       finally { System.IO.File.Delete(file); }
     }
@@ -436,8 +446,7 @@ namespace Tests
         Assert.Equal("", Problems(Opened(opened, import)) + Problems(Opened(opened, evaluate)));
         var texture = (Grasshopper.Rhinoceros.Render.ModelRenderTexture)Opened(opened, import).Params.Output[0].VolatileData.AllData(true).Single();
         Assert.Equal(System.IO.Path.GetFileNameWithoutExtension(file), texture.Name.ToString());
-        var colours = Values(Opened(opened, evaluate), evaluate.Params.IndexOfOutputParam("Colour")).Cast<System.Drawing.Color>();
-        Assert.Equal(new[] { System.Drawing.Color.Red.ToArgb(), System.Drawing.Color.Blue.ToArgb() }, colours.Select(x => x.ToArgb()));
+        Assert.Equal(RedThenBlue, Colours(Opened(opened, evaluate)));
       }
       finally { System.IO.File.Delete(file); }
     }
