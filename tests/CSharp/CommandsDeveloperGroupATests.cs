@@ -121,5 +121,35 @@ namespace Tests
         finally { Rhino.UI.ViewModels.ClippingPlaneObjectPropertiesViewModel.SelectedClippingPlaneIds = saved; }
       }
     }
+
+    [Fact]
+    public void ClippingPlaneDimStyleGivesThePlaneTheNextBuiltInStyleEachRun()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // The cycle position is kept between runs; it starts at 0 as at the host's start.
+        var cycle = typeof(global::Commands.Commands.Developer.TestClippingPlaneDimStyle).GetField("dimStyleIndex", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static);
+        var savedCycle = cycle.GetValue(null);
+        try
+        {
+          cycle.SetValue(null, 0);
+          s.Run("TestAddClippingPlane");
+          var plane = s.Doc.Objects.OfType<ClippingPlaneObject>().First();
+          for (int run = 0; run < 4; run++)
+            s.Run("TestClippingPlanbeDimStyle " + plane.Id);
+          Assert.Equal(2, s.Doc.Objects.OfType<ClippingPlaneObject>().Count());
+          Assert.Equal(4, System.Text.RegularExpressions.Regex.Matches(s.Text, "Command TestClippingPlanbeDimStyle: Success").Count);
+          var builtIn = s.Doc.DimStyles.BuiltInStyles;
+          var current = System.Text.RegularExpressions.Regex.Matches(s.Text, "The current dimstyle id is (\\S+)").Cast<System.Text.RegularExpressions.Match>().Select(m => m.Groups[1].Value).ToArray();
+          var given = System.Text.RegularExpressions.Regex.Matches(s.Text, "The new dimstyle id is (\\S+) \\(index (\\d+)\\)").Cast<System.Text.RegularExpressions.Match>().Select(m => (m.Groups[1].Value, m.Groups[2].Value)).ToArray();
+          Assert.Equal(new[] { "1", "2", "3", "4" }, given.Select(g => g.Item2).ToArray());
+          Assert.Equal(Enumerable.Range(1, 4).Select(i => builtIn[i].Id.ToString()).ToArray(), given.Select(g => g.Item1).ToArray());
+          // Each run reports as current the built-in style the run before gave the plane.
+          Assert.Equal(given.Take(3).Select(g => g.Item1).ToArray(), current.Skip(1).ToArray());
+          Assert.Equal(builtIn[4].Id, ((ClippingPlaneObject)s.Doc.Objects.FindId(plane.Id)).ClippingPlaneGeometry.DimensionStyleId);
+        }
+        finally { cycle.SetValue(null, savedCycle); }
+      }
+    }
   }
 }
