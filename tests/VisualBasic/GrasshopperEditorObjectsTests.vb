@@ -139,6 +139,55 @@ Public Class GrasshopperEditorObjectsTests
   End Sub
 
   <Fact>
+  Public Sub DisableSelectedOnASliderLeavesTheAdditionWithoutItsValueUntilEnableSelected()
+    Dim ed As GH_DocumentEditor = M.Editor()
+    Dim add As IGH_Component = NewSum(ed)
+    Dim doc As GH_Document = M.Canvas.Document
+    Dim a As GH_NumberSlider = doc.Objects.OfType(Of GH_NumberSlider)().Single(Function(s) s.NickName = "a")
+    M.SelectOnly(doc, a)
+    M.Click(ed, "mnuDisableSelection")
+    Assert.True(a.Locked)
+    Assert.Equal(0, add.Params.Input(0).VolatileDataCount)
+    Assert.Equal("", Sum(doc))
+    Assert.Equal(GH_RuntimeMessageLevel.Blank, a.RuntimeMessageLevel)
+    M.Click(ed, "mnuEnableSelection")
+    Assert.Equal("6.5", Sum(doc))
+  End Sub
+
+  <Fact>
+  Public Sub AnEmptyOutputWiredToSeveralRecipientsGivesEachItsEmptyInputWarningAndNoCycleError()
+    Dim ed As GH_DocumentEditor = M.Editor()
+    M.Click(ed, "mnuNewDocument")
+    Dim doc As GH_Document = M.Canvas.Document
+    ' An Addition with nothing in A or B; its R feeds a panel and two Additions with B = 1 and 2.
+    Dim adds As IGH_Component() = Enumerable.Range(0, 3).Select(
+      Function(i)
+        Dim add As IGH_Component = DirectCast(Grasshopper.Instances.ComponentServer.EmitObject(New Guid("{D18DB32B-7099-4eea-85C4-8BA675EE8EC3}")), IGH_Component)
+        add.Attributes.Pivot = New PointF(100 + 200 * Math.Sign(i), 100 * i)
+        doc.AddObject(add, False)
+        Return add
+      End Function).ToArray()
+    Dim panel As New GH_Panel()
+    panel.CreateAttributes()
+    panel.Attributes.Pivot = New PointF(300, 300)
+    doc.AddObject(panel, False)
+    panel.AddSource(adds(0).Params.Output(0))
+    For i As Integer = 1 To 2
+      adds(i).Params.Input(0).AddSource(adds(0).Params.Output(0))
+      DirectCast(adds(i).Params.Input(1), Param_GenericObject).SetPersistentData(New Object() {CDbl(i)})
+    Next
+    doc.Enabled = True
+    doc.NewSolution(False)
+    Assert.Empty(adds(0).Params.Output(0).RuntimeMessages(GH_RuntimeMessageLevel.Error))
+    Assert.Equal(GH_RuntimeMessageLevel.Warning, adds(0).RuntimeMessageLevel)
+    Assert.Equal(GH_RuntimeMessageLevel.Warning, panel.RuntimeMessageLevel)
+    For i As Integer = 1 To 2
+      Assert.Equal({"Input parameter A failed to collect data"}, adds(i).Params.Input(0).RuntimeMessages(GH_RuntimeMessageLevel.Warning))
+      Assert.Equal(GH_RuntimeMessageLevel.Warning, adds(i).RuntimeMessageLevel)
+    Next
+  End Sub
+
+  <Fact>
   Public Sub CreateUserObjectWritesTheFileThatTheRibbonThenPlaces()
     Dim ed As GH_DocumentEditor = M.Editor()
     Dim add As IGH_Component = NewSum(ed)

@@ -834,8 +834,9 @@ Namespace Grasshopper.Kernel
             Select Case paramKind
                 Case GH_ParamKind.output
                     ' An output is filled by its owner component, so collecting it means running
-                    ' the owner's collect and compute steps. A disabled owner computes nothing: the
-                    ' output is done, empty, and its other recipients find no cycle here.
+                    ' the owner's collect and compute steps, and the output takes the phase that run
+                    ' ends in, so a later recipient finds a cycle here only while the owner is still
+                    ' collecting. A disabled owner computes nothing: the output is done, empty.
                     Dim attr As IGH_DocumentObject = MyBase.m_Attributes.GetTopLevel.DocObject
                     If TypeOf attr Is IGH_ActiveObject Then
                         Dim aO As IGH_ActiveObject = attr
@@ -844,11 +845,14 @@ Namespace Grasshopper.Kernel
                         Else
                             aO.CollectData()
                             aO.ComputeData()
+                            Phase = aO.Phase
                         End If
                     Else
                         ASSERT_Util.ASSERT(New Guid("{19EB3179-D525-4e49-B803-A43CAC3338EE}"), "Unhandled GH_ActiveObject found at attribute toplevel.")
                     End If
                 Case GH_ParamKind.floating, GH_ParamKind.input
+                    ' A disabled parameter hands on nothing, as the output of a disabled component.
+                    If Locked Then Phase = GH_SolutionPhase.Computed : Exit Sub
                     If Sources.Count > 0 Then Me.CollectVolatileData_FromSources() Else CollectVolatileData_Custom()
                     OnVolatileDataCollected()
                     PostProcessData()
