@@ -462,9 +462,9 @@ namespace Ed.Eto
         /// start line and column, its end line and column (from 1), and whether it is the match
         /// selected: the first after the caret, or before it when searching backward.
         /// </summary>
-        public Task<IEnumerable<(string[], int, int, int, int, bool)>> FindMatchesAsync(string search, bool isRegex, bool matchCase, bool backward)
+        public Task<IEnumerable<(string[], int, int, int, int, bool)>> FindMatchesAsync(string search, bool isRegex, bool matchCase, bool wholeWord, bool backward)
         {
-            Search(search, isRegex, matchCase);
+            Search(search, isRegex, matchCase, wholeWord);
             _findSelected = -1;
             if (_findMatches.Count > 0)
             {
@@ -483,11 +483,11 @@ namespace Ed.Eto
             return Task.FromResult(result);
         }
 
-        public Task<(string[], int, int, int, int)> FindNextMatchAsync(string search, bool isRegex, bool matchCase)
-            => Task.FromResult(FindFrom(search, isRegex, matchCase, false));
+        public Task<(string[], int, int, int, int)> FindNextMatchAsync(string search, bool isRegex, bool matchCase, bool wholeWord)
+            => Task.FromResult(FindFrom(search, isRegex, matchCase, wholeWord, false));
 
-        public Task<(string[], int, int, int, int)> FindPreviousMatchAsync(string search, bool isRegex, bool matchCase)
-            => Task.FromResult(FindFrom(search, isRegex, matchCase, true));
+        public Task<(string[], int, int, int, int)> FindPreviousMatchAsync(string search, bool isRegex, bool matchCase, bool wholeWord)
+            => Task.FromResult(FindFrom(search, isRegex, matchCase, wholeWord, true));
 
         /// <summary>
         /// Replaces every match of the last search.
@@ -534,7 +534,7 @@ namespace Ed.Eto
             return Task.CompletedTask;
         }
 
-        void Search(string search, bool isRegex, bool matchCase)
+        void Search(string search, bool isRegex, bool matchCase, bool wholeWord)
         {
             _findMatches.Clear();
             _findRegex = null;
@@ -543,7 +543,9 @@ namespace Ed.Eto
             var options = matchCase ? RegexOptions.None : RegexOptions.IgnoreCase;
             try
             {
-                _findRegex = new Regex(isRegex ? search : Regex.Escape(search), options | RegexOptions.Multiline);
+                var pattern = isRegex ? search : Regex.Escape(search);
+                // A whole word has no letter, digit or underscore right before or after it.
+                _findRegex = new Regex(wholeWord ? @"(?<!\w)(?:" + pattern + @")(?!\w)" : pattern, options | RegexOptions.Multiline);
             }
             catch (ArgumentException)
             {
@@ -558,9 +560,9 @@ namespace Ed.Eto
             }
         }
 
-        (string[], int, int, int, int) FindFrom(string search, bool isRegex, bool matchCase, bool backward)
+        (string[], int, int, int, int) FindFrom(string search, bool isRegex, bool matchCase, bool wholeWord, bool backward)
         {
-            Search(search, isRegex, matchCase);
+            Search(search, isRegex, matchCase, wholeWord);
             if (_findMatches.Count == 0)
             {
                 _findSelected = -1;

@@ -107,9 +107,9 @@ namespace GhPython.MacForms
 
     internal class FindAndReplaceViewModel : INotifyPropertyChanged
     {
-        private readonly Func<string, bool, bool, bool, Task<IEnumerable<(string[], int, int, int, int, bool)>>> findMatches;
-        private readonly Func<string, bool, bool, Task<(string[], int, int, int, int)>> findNextMatch;
-        private readonly Func<string, bool, bool, Task<(string[], int, int, int, int)>> findPreviousMatch;
+        private readonly Func<string, bool, bool, bool, bool, Task<IEnumerable<(string[], int, int, int, int, bool)>>> findMatches;
+        private readonly Func<string, bool, bool, bool, Task<(string[], int, int, int, int)>> findNextMatch;
+        private readonly Func<string, bool, bool, bool, Task<(string[], int, int, int, int)>> findPreviousMatch;
         private readonly Func<string, Task> replaceFindMatches;
         private readonly Func<string, Task> replaceFindMatch;
         private readonly Func<Task> clearFindMatches;
@@ -131,9 +131,9 @@ namespace GhPython.MacForms
         private readonly Tuple<int, string> unselectedHit = Tuple.Create(-1, "");
 
         public FindAndReplaceViewModel(
-            Func<string, bool, bool, bool, Task<IEnumerable<(string[], int, int, int, int, bool)>>> findMatches,
-            Func<string, bool, bool, Task<(string[], int, int, int, int)>> findNextMatch,
-            Func<string, bool, bool, Task<(string[], int, int, int, int)>> findPreviousMatch,
+            Func<string, bool, bool, bool, bool, Task<IEnumerable<(string[], int, int, int, int, bool)>>> findMatches,
+            Func<string, bool, bool, bool, Task<(string[], int, int, int, int)>> findNextMatch,
+            Func<string, bool, bool, bool, Task<(string[], int, int, int, int)>> findPreviousMatch,
             Func<string, Task> replaceFindMatches,
             Func<string, Task> replaceFindMatch,
             Func<Task> clearFindMatches)
@@ -250,7 +250,7 @@ namespace GhPython.MacForms
         {
             // The last flag is true when searching backward; the result replaces the cached list,
             // so MatchCount follows the latest search only.
-            matches = (await findMatches(SearchText, SearchWithRegex, MatchCase, !SearchAscending)).ToList();
+            matches = (await findMatches(SearchText, SearchWithRegex, MatchCase, MatchWholeWord, !SearchAscending)).ToList();
             if (MatchesExist)
             {
                 var first = matches.FirstOrDefault((m) => m.Item6);
@@ -277,8 +277,8 @@ namespace GhPython.MacForms
         {
             SelectedMatch =
                 SearchAscending
-                    ? await findNextMatch(SearchText, SearchWithRegex, MatchCase)
-                    : await findPreviousMatch(SearchText, SearchWithRegex, MatchCase);
+                    ? await findNextMatch(SearchText, SearchWithRegex, MatchCase, MatchWholeWord)
+                    : await findPreviousMatch(SearchText, SearchWithRegex, MatchCase, MatchWholeWord);
         }
 
         private (string[], int, int, int, int) SelectedMatch { get; set; }

@@ -121,10 +121,12 @@ namespace Tests
       Assert.Equal(3, Assert.Single(editor.Control.Markers).Line);
       Assert.True(rce.ActiveState.NotificationIsError);
 
-      editor.Control.Text = "// #! csharp\nint a = 0;\nConsole.WriteLine(\"before\");\nConsole.WriteLine(1 / a);\n";
+      // The error is marked on the statement that failed, not on one before it.
+      editor.Control.Text = "// #! csharp\nConsole.WriteLine(\"before\");\nstring s = null;\nConsole.WriteLine(s.Length);\n";
       rce.Execute("editor.runCode");
       Assert.StartsWith("before", rce.Console.Output);
-      Assert.Contains(rce.Console.Problems, p => p.Contains("DivideByZeroException") || p.Contains("divi"));
+      Assert.StartsWith("Error (line 4):", Assert.Single(rce.Console.Problems));
+      Assert.Equal(4, Assert.Single(editor.Control.Markers).Line);
     }
 
     [Fact]
@@ -199,6 +201,27 @@ namespace Tests
       form.FindChild<CheckBox>("replaceAllChk").Checked = true;
       form.FindChild<Button>("replaceBtn").PerformClick();
       WaitFor(() => (string)editor.Code.Text == "// #! csharp\nvar ab = 1;\nvar xb = ab;\n");
+    }
+
+    [Fact]
+    public void MatchWholeWordFindsAndReplacesOnlyTheWord()
+    {
+      m_registry.RunLine("ScriptEditor");
+      var rce = RCE.Editors.Single();
+      var editor = rce.NewCode("// #! csharp\nvar ab = 1;\nvar abc = ab;\n");
+
+      var form = Shown<FindAndReplaceForm>(() => rce.Execute("editor.findReplace"));
+      form.FindChild<TextArea>("findText").Text = "ab";
+      WaitFor(() => form.FindChild<Label>("hitsLbl").Text == "3 hits");
+      form.FindChild<CheckBox>("matchWholeWordChk").Checked = true;
+      WaitFor(() => form.FindChild<Label>("hitsLbl").Text == "2 hits");
+
+      form.FindChild<Button>("findBtn").PerformClick();
+      WaitFor(() => editor.Control.CaretIndex == 35);
+      form.FindChild<TextArea>("replaceText").Text = "n";
+      form.FindChild<CheckBox>("replaceAllChk").Checked = true;
+      form.FindChild<Button>("replaceBtn").PerformClick();
+      WaitFor(() => (string)editor.Code.Text == "// #! csharp\nvar n = 1;\nvar abc = n;\n");
     }
 
     [Fact]

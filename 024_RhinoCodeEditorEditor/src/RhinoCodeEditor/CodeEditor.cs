@@ -234,7 +234,7 @@ public sealed class CodeEditor : IDisposable
       FoundMatches = Array.Empty<(string[], int, int, int, int, bool)>();
       return;
     }
-    FoundMatches = Control.FindMatchesAsync(criteria.SearchTerm, criteria.IsRegex, criteria.IsCaseSensitive, false).Result.ToList();
+    FoundMatches = Control.FindMatchesAsync(criteria.SearchTerm, criteria.IsRegex, criteria.IsCaseSensitive, false, false).Result.ToList();
   }
 
   public void ApplyTheme(Theme theme)

@@ -51,7 +51,7 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
 
     protected override bool TryCompile(string assemblyName, string source, IEnumerable<CompileReference> references, BuildContext context, out byte[] data, out Rhino.Runtime.Code.Diagnostics.Diagnosis diagnosis)
     {
-      var request = new CSharpCompileRequest(context, assemblyName, new[] { new CompileSource(source, ScriptPath) }, references);
+      var request = new CSharpCompileRequest(context, assemblyName, new[] { new CompileSource(source, ScriptPath) }, references, allowOptimize: false);
       return CSharpCompiler.TryCompile(request, out data, out diagnosis);
     }
   }
