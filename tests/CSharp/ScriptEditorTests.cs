@@ -130,6 +130,26 @@ namespace Tests
     }
 
     [Fact]
+    public void NewScriptIsSavedWhereTheSaveDialogSaysAndItsTabTakesTheFileName()
+    {
+      m_registry.RunLine("ScriptEditor");
+      var rce = RCE.Editors.Single();
+      rce.NewCode("// #! csharp\nConsole.WriteLine(7);\n");
+      var path = Path.Combine(m_folder, "seven.cs");
+
+      EventHandler<Eto.Headless.ShowingEventArgs> answer = (s, e) =>
+      {
+        if (e.Widget is SaveFileDialog) { e.Handler.Set("FileName", path); e.Result = DialogResult.Ok; }
+      };
+      Eto.Headless.HeadlessPlatform.Showing += answer;
+      try { Assert.True(Press(rce.Window, Keys.Application | Keys.S)); }
+      finally { Eto.Headless.HeadlessPlatform.Showing -= answer; }
+
+      Assert.Equal("// #! csharp\nConsole.WriteLine(7);\n", File.ReadAllText(path));
+      Assert.Equal("seven.cs", Assert.Single(rce.Window.Children.OfType<TabPage>()).Text);
+    }
+
+    [Fact]
     public void PythonScriptRunsFromTheEditorWithItsOutput()
     {
       var path = Script("sum.py", "#! python 3\nprint(2 + 3)\n");

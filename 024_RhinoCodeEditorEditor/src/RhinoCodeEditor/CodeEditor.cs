@@ -125,6 +125,9 @@ public sealed class CodeEditor : IDisposable
       return false;
 
     SetModified(false);
+    // Saved into another file, the code takes that file's name as its title.
+    if (saveAs is not null)
+      Modified?.Invoke(this, EventArgs.Empty);
     return true;
   }
 
