@@ -67,6 +67,17 @@ namespace Tests
     }
 
     [Fact]
+    public void CSharpScriptDeclaresTypesBesideItsStatements()
+    {
+      var code = RhinoCode.CreateCode("// #! csharp\nclass Box { public int Size = 3; }\nc = new Box().Size * (int)Side.Right;\nenum Side { Left = 1, Right = 2 }\n");
+      code.Outputs.Add("c");
+
+      var context = Run(code);
+
+      Assert.Equal(6, context.Outputs.Get("c"));
+    }
+
+    [Fact]
     public void VisualBasicScriptRunsWithInputsAndOutputs()
     {
       var code = RhinoCode.CreateCode("#! visualbasic\nImports System.Text\nDim sb As New StringBuilder()\nsb.Append(a * b)\nc = sb.ToString()\n");

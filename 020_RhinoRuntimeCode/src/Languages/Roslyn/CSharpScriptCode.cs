@@ -3,6 +3,9 @@ using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
 
+using Microsoft.CodeAnalysis.CSharp;
+using Microsoft.CodeAnalysis.CSharp.Syntax;
+
 using Rhino.Runtime.Code.Execution;
 using Rhino.Runtime.Code.Execution.Roslyn;
 
@@ -21,6 +24,14 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
     protected override string GetSource(string scriptText)
     {
       SplitImports(scriptText, s_using, out var imports, out var body, out _);
+
+      // Types the script declares are members of the script class, on their own lines; blanks
+      // keep their place in the body.
+      var types = CSharpSyntaxTree.ParseText(body, CSharpParseOptions.Default.WithKind(Microsoft.CodeAnalysis.SourceCodeKind.Script))
+        .GetCompilationUnitRoot().Members.OfType<BaseTypeDeclarationSyntax>().ToList();
+      var typeSources = types.Select(t => $"#line {t.GetLocation().GetLineSpan().StartLinePosition.Line + 1} \"{ScriptPath}\"\n{t}").ToList();
+      foreach (var type in Enumerable.Reverse(types))
+        body = body.Substring(0, type.SpanStart) + Regex.Replace(type.ToString(), @"[^\n]", " ") + body.Substring(type.Span.End);
 
       var source = new StringBuilder();
       source.AppendLine("using System;");
@@ -45,6 +56,9 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
       foreach (var output in Outputs)
         source.AppendLine($"    __outputs[\"{output.Name}\"] = {output.Name};");
       source.AppendLine("  }");
+      foreach (var type in typeSources)
+        source.AppendLine(type);
+      source.AppendLine("#line default");
       source.AppendLine("}");
       return source.ToString();
     }
