@@ -10,7 +10,7 @@ Imports J = Tests.GrasshopperEditorJobsTests
 
 ''' <summary>
 ''' More of the editor's jobs (part 005), in the editor the host command opens: clusters, user
-''' objects, preferences that last, the colour swatch.
+''' objects, preferences that last, the colour swatch, a parameter's collection editor.
 ''' </summary>
 Public Class GrasshopperEditorObjectsTests
 
@@ -291,6 +291,135 @@ Public Class GrasshopperEditorObjectsTests
     Dim box As RectangleF = slider.Attributes.Bounds
     Assert.True(box.Right < p(0).Attributes.Bounds.Left, box.ToString())
     Assert.InRange(box.Top + 0.5F * box.Height - p(0).Attributes.Pivot.Y, -1.0F, 1.0F)
+  End Sub
+
+  ''' <summary>Moves the pointer and presses the keys of the X display (xdotool), as the user does.</summary>
+  Private Shared Sub Xdo(ByVal ParamArray args As Object())
+    Using x As Diagnostics.Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("xdotool", String.Join(" ", args)) With {.UseShellExecute = False})
+      x.WaitForExit()
+    End Using
+  End Sub
+  ''' <summary>The document opened from the host, holding the parameter with its values and a panel it feeds.</summary>
+  Private Shared Function OpenWithPanel(ByVal param As IGH_Param) As GH_Panel
+    M.Editor()
+    Dim doc As New GH_Document()
+    param.CreateAttributes()
+    param.Attributes.Pivot = New PointF(100, 100)
+    doc.AddObject(param, False)
+    Dim panel As New GH_Panel()
+    panel.CreateAttributes()
+    panel.Attributes.Pivot = New PointF(300, 100)
+    panel.AddSource(param)
+    doc.AddObject(panel, False)
+    Dim file As String = Path.Combine(Path.GetTempPath(), "collection_" & Guid.NewGuid().ToString("N") & ".gh")
+    Assert.True(New GH_DocumentIO(doc).Save(file))
+    Try
+      Assert.True(GrasshopperPluginTests.Registry.RunLine("-Grasshopper Document Open " & file))
+    Finally
+      System.IO.File.Delete(file)
+    End Try
+    Return M.Canvas.Document.Objects.OfType(Of GH_Panel)().Single()
+  End Function
+  ''' <summary>Right-clicks the parameter on the canvas and clicks the Manage collection item of its menu; the dialog is answered meanwhile.</summary>
+  Private Shared Sub ManageCollection(ByVal param As IGH_Param, ByVal answer As Action(Of Form, TextBox, Control))
+    M.WhenShown(param.TypeName & " persistent data",
+      Sub(dlg)
+        ' The list's text box and the gutter of validity icons beside it.
+        Dim list As GH_MultilineStringEditor = M.ControlOf(Of GH_MultilineStringEditor)(dlg, Function(c) True)
+        answer(dlg, M.ControlOf(Of TextBox)(list, Function(c) True), M.ControlOf(Of GH_DoubleBufferedPanel)(list, Function(c) True))
+      End Sub)
+    param.Attributes.ExpireLayout()
+    param.Attributes.PerformLayout()
+    Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+    Dim at As PointF = M.Canvas.Viewport.ProjectPoint(J.Centre(param.Attributes.Bounds))
+    Dim right As New MouseEventArgs(MouseButtons.Right, 1, CInt(at.X), CInt(at.Y), 0)
+    GetType(Control).GetMethod("OnMouseDown", flags).Invoke(M.Canvas, {right})
+    GetType(Control).GetMethod("OnMouseUp", flags).Invoke(M.Canvas, {right})
+    Application.DoEvents()
+    Dim strips As Collections.IEnumerable = DirectCast(GetType(ToolStripManager).GetField("toolstrips", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing), Collections.IEnumerable)
+    Dim menu As ContextMenuStrip = strips.Cast(Of WeakReference)().Select(Function(w) w.Target).OfType(Of ContextMenuStrip)().Last(Function(c) c.Visible)
+    Try
+      menu.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = "Manage " & param.TypeName & " collection").PerformClick()
+    Finally
+      menu.Close()
+    End Try
+  End Sub
+  ''' <summary>Clicks a control in its middle.</summary>
+  Private Shared Sub ClickOn(ByVal control As Control)
+    Dim at As Point = control.PointToScreen(New Point(control.Width \ 2, control.Height \ 2))
+    Xdo("mousemove", at.X, at.Y, "click 1")
+  End Sub
+  ''' <summary>The centres of the validity icons as drawn last.</summary>
+  Private Shared Function Grips(ByVal gutter As Control) As Point()
+    gutter.Refresh()
+    Dim list As Object = gutter.Parent
+    Dim boxes As List(Of Rectangle) = DirectCast(list.GetType().GetField("m_grips", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(list), List(Of Rectangle))
+    Return boxes.Select(Function(b) New Point(b.X + b.Width \ 2, b.Y + b.Height \ 2)).ToArray()
+  End Function
+
+  <Fact>
+  Public Sub ManageNumberCollectionEditsTheTypedLinesInTheOrderTheIconsAreDraggedTo()
+    Dim number As New Param_Number()
+    number.PersistentData.Append(New Grasshopper.Kernel.Types.GH_Number(7.5))
+    Dim panel As GH_Panel = OpenWithPanel(number)
+    number = M.Canvas.Document.Objects.OfType(Of Param_Number)().Single()
+    ManageCollection(number,
+      Sub(dlg, text, gutter)
+        Assert.Equal({"7.5"}, text.Lines)
+        ' 7.5 edited to 8, then the lines 9 and abc typed below it.
+        Dim endOfLine As Point = text.PointToScreen(text.GetPositionFromCharIndex(2) + New Size(12, 4))
+        Xdo("mousemove", endOfLine.X, endOfLine.Y, "click 1")
+        Xdo("key End BackSpace BackSpace BackSpace type 8")
+        Xdo("key Return type 9")
+        Xdo("key Return type abc")
+        Assert.True(J.WaitFor(Function() text.Lines.SequenceEqual({"8", "9", "abc"})), String.Join("|", text.Lines))
+        ' The caret on abc: the property grid shows its entry, marked invalid (the gutter's icons are blank pictures here).
+        Dim grid As PropertyGrid = M.ControlOf(Of PropertyGrid)(dlg, Function(c) True)
+        Dim shown As Func(Of Grasshopper.Kernel.Types.IGH_GooProxy) = Function() TryCast(grid.SelectedObject, Grasshopper.Kernel.Types.IGH_GooProxy)
+        Assert.True(J.WaitFor(Function() shown() IsNot Nothing AndAlso shown().UserString = "abc"))
+        Assert.False(shown().Valid)
+        Dim drawn As Point() = Grips(gutter)
+        ' 9 dragged by its icon above the icon of 8.
+        Dim down As Point = gutter.PointToScreen(drawn(1))
+        Dim drop As Point = gutter.PointToScreen(New Point(drawn(0).X, drawn(0).Y - 4))
+        Xdo("mousemove", down.X, down.Y, "mousedown 1 mousemove", down.X, down.Y - 8, "sleep 0.1 mousemove", drop.X, drop.Y, "sleep 0.1 mouseup 1")
+        Assert.True(J.WaitFor(Function() text.Lines.SequenceEqual({"9", "8", "abc"})), String.Join("|", text.Lines))
+        ClickOn(M.ControlOf(Of Button)(dlg, Function(b) b.Text = "OK"))
+      End Sub)
+    Assert.Equal({9.0, 8.0}, number.PersistentData.AllData(True).Select(Function(g) CDbl(g.ScriptVariable())).ToArray())
+    Assert.Equal({"9", "8"}, panel.VolatileData.AllData(True).Select(Function(g) g.ToString()).ToArray())
+  End Sub
+  <Fact>
+  Public Sub ManageCollectionCancelKeepsTheValuesAndAPointCollectionIsReadOnly()
+    ' A line typed, then Cancel: the number still holds 7.5.
+    Dim number As New Param_Number()
+    number.PersistentData.Append(New Grasshopper.Kernel.Types.GH_Number(7.5))
+    OpenWithPanel(number)
+    number = M.Canvas.Document.Objects.OfType(Of Param_Number)().Single()
+    ManageCollection(number,
+      Sub(dlg, text, gutter)
+        ClickOn(text)
+        Xdo("key End Return type 9")
+        Assert.True(J.WaitFor(Function() text.Lines.SequenceEqual({"7.5", "9"})), String.Join("|", text.Lines))
+        ClickOn(M.ControlOf(Of Button)(dlg, Function(b) b.Text = "Cancel"))
+      End Sub)
+    Assert.Equal({7.5}, number.PersistentData.AllData(True).Select(Function(g) CDbl(g.ScriptVariable())).ToArray())
+
+    ' A point parses from no text: a click selects its whole line, typing changes nothing, OK keeps the point.
+    Dim point As New Param_Point()
+    point.PersistentData.Append(New Grasshopper.Kernel.Types.GH_Point(New Rhino.Geometry.Point3d(1, 2, 3)))
+    OpenWithPanel(point)
+    point = M.Canvas.Document.Objects.OfType(Of Param_Point)().Single()
+    ManageCollection(point,
+      Sub(dlg, text, gutter)
+        Dim shown As String = text.Text
+        ClickOn(text)
+        Assert.True(J.WaitFor(Function() text.SelectionStart = 0 AndAlso text.SelectionLength = shown.Length), text.SelectionStart & "," & text.SelectionLength)
+        Xdo("key End Return type 9")
+        Assert.False(J.WaitFor(Function() text.Text <> shown))
+        ClickOn(M.ControlOf(Of Button)(dlg, Function(b) b.Text = "OK"))
+      End Sub)
+    Assert.Equal("{1, 2, 3}", point.PersistentData.AllData(True).Single().ToString())
   End Sub
   <Fact>
   Public Sub APanelFedByAWireShowsTheWireOnTheCanvas()

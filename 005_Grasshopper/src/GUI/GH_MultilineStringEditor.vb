@@ -34,8 +34,8 @@ Public Class GH_MultilineStringEditor
     Dim index_start As Integer = txtLines.SelectionStart
     Dim index_end As Integer = index_start + txtLines.SelectionLength
 
-    Dim line_start As Integer = txtLines.GetLineFromCharIndex(index_start)
-    Dim line_end As Integer = txtLines.GetLineFromCharIndex(index_end)
+    Dim line_start As Integer = LineFromCharIndex(index_start)
+    Dim line_end As Integer = LineFromCharIndex(index_end)
 
     ' Multi-line or out-of-range selections report Nothing, but only once in a row.
     If (line_start <> line_end) OrElse (line_end < 0) OrElse (line_start >= m_values.Count) Then
@@ -202,7 +202,7 @@ Public Class GH_MultilineStringEditor
     ' A ranged selection is left alone. Only a bare caret is widened to cover its whole line.
     If (m_sellength > 0) Then Exit Sub
 
-    Dim lineindex As Integer = txtLines.GetLineFromCharIndex(m_selindex)
+    Dim lineindex As Integer = LineFromCharIndex(m_selindex)
     lineindex = Math.Max(lineindex, 0)
 
     m_selindex = txtLines.GetFirstCharIndexFromLine(lineindex)
@@ -228,7 +228,7 @@ Public Class GH_MultilineStringEditor
     ' 10 ms. Any change in selection start, selection length or the reading returned here updates
     ' the selection and repaints the gutter. The -1 starting values make the first tick always
     ' fire.
-    Dim sline As Integer = SendMessage(txtLines.Handle, 206, 0, 0)
+    Dim sline As Integer = LineFromCharIndex(txtLines.GetCharIndexFromPosition(Point.Empty))
 
     If (m_sel_start <> ss) Then m_sel_start = ss : m_sel_length = sl : m_scr_offset = sline : TextBoxUIChanged() : Exit Sub
     If (m_scr_offset <> sline) Then m_sel_start = ss : m_sel_length = sl : m_scr_offset = sline : TextBoxUIChanged() : Exit Sub
@@ -353,7 +353,7 @@ Public Class GH_MultilineStringEditor
 
         ' The result is the caret's line and is not bounded by m_values.Count.
         Dim sel As Integer = txtLines.SelectionStart
-        Dim ind As Integer = txtLines.GetLineFromCharIndex(sel)
+        Dim ind As Integer = LineFromCharIndex(sel)
 
         Return ind
       Catch ex As Exception
@@ -381,6 +381,14 @@ Public Class GH_MultilineStringEditor
 
     End Set
   End Property
+
+  ''' <summary>
+  ''' The line of a character index, counted from 0 as GetFirstCharIndexFromLine counts. The text
+  ''' box's own count starts at the line of the first character, which is 1 under Mono.
+  ''' </summary>
+  Private Function LineFromCharIndex(ByVal index As Integer) As Integer
+    Return txtLines.GetLineFromCharIndex(index) - txtLines.GetLineFromCharIndex(0)
+  End Function
 
 #End Region
 
@@ -670,7 +678,7 @@ EndOfDragDrop:
       Case GH_StateAction.Store
         m_TextSelectionStart = txtLines.SelectionStart
         m_TextSelectionLength = txtLines.SelectionLength
-        m_TextSelectionLine = txtLines.GetLineFromCharIndex(m_TextSelectionStart)
+        m_TextSelectionLine = LineFromCharIndex(m_TextSelectionStart)
       Case GH_StateAction.Restore
         ' If the stored line no longer exists, the raw offsets are restored. Otherwise the line is
         ' reselected from its start, with the length capped at the line's length.

@@ -28,7 +28,7 @@ Partial Class GH_PersistentDataEditor
     Me.btnCancel = New System.Windows.Forms.Button()
     Me.propGrid = New System.Windows.Forms.PropertyGrid()
     Me.splPanels = New System.Windows.Forms.SplitContainer()
-    Me.ProxyList = New Grasshopper.GUI.GH_GooProxyList()
+    Me.ProxyList = New Grasshopper.GUI.GH_MultilineStringEditor()
     Me.pnlButtons.SuspendLayout()
     CType(Me.splPanels, System.ComponentModel.ISupportInitialize).BeginInit()
     Me.splPanels.Panel1.SuspendLayout()
@@ -141,6 +141,6 @@ Partial Class GH_PersistentDataEditor
   Friend WithEvents btnOK As System.Windows.Forms.Button
   Friend WithEvents propGrid As System.Windows.Forms.PropertyGrid
   Friend WithEvents splPanels As System.Windows.Forms.SplitContainer
-  Friend WithEvents ProxyList As GH_GooProxyList
+  Friend WithEvents ProxyList As GH_MultilineStringEditor
 End Class
 End Namespace

@@ -36,17 +36,21 @@ Public Class GH_PersistentDataEditor
 
   Public Sub SetData(Of T As {IGH_Goo})(data As GH_Structure(Of T), typeInstance As IGH_Goo)
     Me.Text = String.Format("{0} persistent data", typeInstance.TypeName)
-    Me.ProxyList.SetData(Of T)(data, typeInstance)
+    Me.ProxyList.SetTargetType(typeInstance)
+    Me.ProxyList.SetProxyList(data.AllData(True).Select(Function(item) item.EmitProxy()).ToList())
   End Sub
 
   Public Function GetData(Of T As {IGH_Goo})() As GH_Structure(Of T)
-    Return Me.ProxyList.GetData(Of T)()
+    ' The valid entries only, in the order of the list, in one branch.
+    Dim valid = New GH_Structure(Of T)
+    valid.AppendRange(Me.ProxyList.GetProxyList().Where(Function(proxy) proxy IsNot Nothing AndAlso proxy.Valid).Select(Function(proxy) DirectCast(proxy.ProxyOwner, T)))
+    Return valid
   End Function
 
-  Private Sub ProxyList_SelectionChanged(sender As Object, e As EventArgs) Handles ProxyList.SelectionChanged
+  Private Sub ProxyList_SelectionChanged(sender As GH_MultilineStringEditor, value As IGH_GooProxy) Handles ProxyList.SelectionChanged
     Try
-      ' Works on a copy, so removing nulls below leaves the list's own selection untouched.
-      Dim selection = New List(Of Object)(Me.ProxyList.SelectedData)
+      ' The list reports the proxy of the line the selection is on, or Nothing.
+      Dim selection = New List(Of Object) From {value}
       If (selection Is Nothing OrElse selection.Count = 0) Then
         Me.propGrid.SelectedObject = Nothing
       Else
@@ -69,7 +73,7 @@ Public Class GH_PersistentDataEditor
     Return instance Is Nothing
   End Function
 
-  Private Sub ProxyList_DataChanged(sender As Object, e As EventArgs) Handles ProxyList.DataChanged
+  Private Sub ProxyList_DataChanged(sender As Object, e As EventArgs)
     Me.propGrid.Refresh()
   End Sub
 
@@ -77,7 +81,7 @@ Public Class GH_PersistentDataEditor
   ''' Grid edits change items in place, so the list has to repaint to show the new values.
   ''' </summary>
   Private Sub propGrid_PropertyValueChanged(s As Object, e As PropertyValueChangedEventArgs) Handles propGrid.PropertyValueChanged
-    Me.ProxyList.Invalidate()
+    Me.ProxyList.ListToBox()
   End Sub
 
   Private Sub GH_GenericValueListManager_HelpButtonClicked(sender As Object, e As CancelEventArgs)
