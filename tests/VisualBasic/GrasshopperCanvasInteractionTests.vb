@@ -176,4 +176,55 @@ Public Class GrasshopperCanvasInteractionTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub AColourPickerOpenedFromAFileIsDrawnAndAnswersAtItsPivotAndADragMovesIt()
+    GrasshopperEditorMenuTests.Editor()
+    Dim doc As New GH_Document()
+    Dim saved As New GH_ColourPickerObject()
+    saved.CreateAttributes()
+    saved.Attributes.Pivot = New PointF(200, 10)
+    Dim panel As New GH_Panel()
+    panel.CreateAttributes()
+    panel.Attributes.Pivot = New PointF(10, 200)
+    panel.AddSource(saved)
+    doc.AddObject(saved, False)
+    doc.AddObject(panel, False)
+    Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "picker_" & Guid.NewGuid().ToString("N") & ".gh")
+    Assert.True(New GH_DocumentIO(doc).Save(file))
+    Try
+      Assert.True(GrasshopperPluginTests.Registry.RunLine("-Grasshopper Document Open " & file))
+    Finally
+      IO.File.Delete(file)
+    End Try
+    Dim canvas As GH_Canvas = GrasshopperEditorMenuTests.Canvas
+    Dim picker As IGH_Attributes = canvas.Document.FindObject(saved.InstanceGuid, True).Attributes
+    Dim shown As IGH_Param = DirectCast(canvas.Document.FindObject(panel.InstanceGuid, True), IGH_Param)
+    Dim colour As Func(Of String) = Function() shown.VolatileData.AllData(True).Single().ToString()
+    Dim click As Action(Of PointF) =
+      Sub(at)
+        canvas.Refresh()
+        Mouse(canvas, "OnMouseDown", at)
+        Mouse(canvas, "OnMouseUp", at)
+      End Sub
+    ' Opened, its 180 x 310 box starts at its pivot (so it is saved so again); drawn there, a click
+    ' in its colour square changes the panel's colour, and the same click at the origin does nothing.
+    Assert.Equal(New RectangleF(200, 10, 180, 310), picker.Bounds)
+    Dim before As String = colour()
+    click(New PointF(77, 76))
+    Assert.Equal(before, colour())
+    click(New PointF(277, 86))
+    Assert.NotEqual(before, colour())
+
+    ' Dragged by its frame, the box goes with it and answers at its new place.
+    Mouse(canvas, "OnMouseDown", New PointF(202, 160))
+    For i As Integer = 1 To 4
+      Mouse(canvas, "OnMouseMove", New PointF(202 + 50 * i, 160 + i))
+    Next
+    Mouse(canvas, "OnMouseUp", New PointF(402, 164))
+    Assert.Equal(New RectangleF(400, 14, 180, 310), picker.Bounds)
+    before = colour()
+    click(New PointF(540, 144))
+    Assert.NotEqual(before, colour())
+  End Sub
+
 End Class

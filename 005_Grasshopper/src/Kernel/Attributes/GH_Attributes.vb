@@ -243,7 +243,11 @@ Namespace Grasshopper.Kernel.Attributes
       m_layoutExpired = False
     End Sub
 
+    ''' <summary>
+    ''' By default the box keeps its size and follows the pivot, its top left corner on it.
+    ''' </summary>
     Protected Overridable Sub Layout()
+      Bounds = New RectangleF(Pivot, Bounds.Size)
     End Sub
 
     Public Sub RenderToCanvas(ByVal canvas As GH_Canvas, ByVal channel As GH_CanvasChannel) Implements IGH_Attributes.RenderToCanvas
