@@ -38,5 +38,24 @@ namespace Tests
         Assert.Equal(24, image.Width);
       Directory.Delete(folder, true);
     }
+
+    [Fact]
+    public void SaveLogoWritesTheIconOfACluster()
+    {
+      var folder = Path.Combine(Path.GetTempPath(), "glasses-" + System.Guid.NewGuid().ToString("N"));
+      Directory.CreateDirectory(folder);
+      var path = Path.Combine(folder, "logo.png");
+
+      var doc = new GH_Document { Enabled = true };
+      var saver = Place(SaveLogo, doc);
+      Place("{4C0A1A2B-6D3E-4F57-8B2E-1C9D5E7A3F60}", doc);
+      Set(saver, 0, path);
+      Set(saver, 1, true);
+      doc.NewSolution(false);
+      Assert.Equal("", Problems(saver));
+      using (var image = System.Drawing.Image.FromFile(Path.Combine(folder, "logo_1.png")))
+        Assert.Equal(24, image.Width);
+      Directory.Delete(folder, true);
+    }
   }
 }

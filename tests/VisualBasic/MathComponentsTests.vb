@@ -178,4 +178,35 @@ Public Class MathComponentsTests
     ' String Trim's Start and End left unconnected take their default, True: both ends are trimmed.
     Assert.Equal(New Object() {"x"}, Values(Solve("{E4CB7168-5E32-4c54-B425-5A31C6FD685A}", New GH_String("  x  ")), 0).ToArray())
   End Sub
+
+  <Fact>
+  Public Sub ItemIndexFindsTheItemListItemTookFromTheList()
+    ' One list {1,2,3,4} goes to Item Index and to List Item, whose item 2 is the item searched for.
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim list As New Parameters.Param_Number()
+    list.SetPersistentData(New Object() {1.0, 2.0, 3.0, 4.0})
+    Dim at As New Parameters.Param_Integer()
+    at.SetPersistentData(New Object() {2})
+    Dim pick As IGH_Component = CType(Grasshopper.Instances.ComponentServer.EmitObject(New Guid("{285DDD8A-5398-4a3e-B3C2-361025711A51}")), IGH_Component)
+    Dim index As IGH_Component = CType(Grasshopper.Instances.ComponentServer.EmitObject(New Guid("{A759FD55-E6BE-4673-8365-C28D5B52C6C0}")), IGH_Component)
+    For Each obj As IGH_DocumentObject In New IGH_DocumentObject() {list, at, pick, index}
+      document.AddObject(obj, False)
+    Next
+    pick.Params.Input(0).AddSource(list) : pick.Params.Input(1).AddSource(at)
+    index.Params.Input(0).AddSource(list) : index.Params.Input(1).AddSource(pick.Params.Output(0))
+    document.NewSolution(False)
+    Assert.Equal(New Object() {2}, Values(index, 0).ToArray())
+    ' An item the list does not hold gives -1.
+    Dim missing As IGH_Component = Solve("{A759FD55-E6BE-4673-8365-C28D5B52C6C0}", New Object() {New GH_Number(1.0), New GH_Number(2.0)}, New GH_Number(7.0))
+    Assert.Equal(New Object() {-1}, Values(missing, 0).ToArray())
+  End Sub
+
+  <Fact>
+  Public Sub ObsoleteTruncateSortsTheNumbersBeforeDroppingTheEnds()
+    ' Five numbers, t = 0.4: one dropped at each end of the sorted list; each kept number is set in
+    ' turn into the one output item, so the last of them, 4, stays.
+    Dim truncate As IGH_Component = Solve("{A8DE2000-073D-412d-A0B2-3A4894BA71F8}", New Object() {New GH_Number(5.0), New GH_Number(1.0), New GH_Number(4.0), New GH_Number(2.0), New GH_Number(3.0)}, New GH_Number(0.4))
+    Assert.Empty(truncate.RuntimeMessages(GH_RuntimeMessageLevel.Error))
+    Assert.Equal(New Object() {4.0}, Values(truncate, 0).ToArray())
+  End Sub
 End Class

@@ -35,6 +35,12 @@ Namespace Grasshopper.Kernel.Special
       End Get
     End Property
 
+    Protected Overrides ReadOnly Property Icon As Drawing.Bitmap
+      Get
+        Return My.Resources.Res_ObjectIcons.Obj_Cluster_24x24
+      End Get
+    End Property
+
     ''' <summary>The document inside the cluster, Nothing when none was set.</summary>
     Public ReadOnly Property InternalDocument As GH_Document
       Get

@@ -13,6 +13,7 @@ Namespace Grasshopper.Kernel.Types
   Public Class GH_Number
     Inherits GH_Goo(Of Double)
     Implements IGH_QuickCast
+    Implements IComparable(Of GH_Number)
 
 #Region "Constructors"
 
@@ -204,6 +205,11 @@ Namespace Grasshopper.Kernel.Types
       ' Values closer than 1e-9 count as equal, so 0.1+0.2 compared with 0.3 returns 0.
       If Math.Abs(CDbl(dbl - m_value)) < 0.000000001 Then Return 0
       Return CDbl(m_value).CompareTo(dbl)
+    End Function
+
+    Public Function CompareTo(ByVal other As GH_Number) As Integer Implements IComparable(Of GH_Number).CompareTo
+      ' Throws when other is Nothing. Double.CompareTo sorts NaN below every other value.
+      Return m_value.CompareTo(other.m_value)
     End Function
 
 #End Region
