@@ -14,7 +14,8 @@ namespace IOComponents
 
     /// <summary>
     /// Reads the property (or field) named <paramref name="propertyName"/> of
-    /// <paramref name="target"/>; a dotted name reads a path of them. With
+    /// <paramref name="target"/>; a dotted name reads a path of them, and a step written
+    /// <c>Name["key"]</c> reads the item of that key (as the key parameter writes user text keys). With
     /// <paramref name="scriptValue"/>, a value that is goo is given as its script value. False when
     /// the name is empty or a step of it is not defined.
     /// </summary>
@@ -24,7 +25,7 @@ namespace IOComponents
       if (string.IsNullOrWhiteSpace(propertyName) || target is null) return false;
 
       object current = target;
-      foreach (var name in propertyName.Split('.'))
+      foreach (var name in System.Text.RegularExpressions.Regex.Split(propertyName, @"\.(?![^\[]*\])"))
       {
         if (current is null) return false;
         if (!TryGetMember(current, name.Trim(), out current))
@@ -42,6 +43,15 @@ namespace IOComponents
     static bool TryGetMember(object target, string name, out object value)
     {
       value = null;
+      var indexed = System.Text.RegularExpressions.Regex.Match(name, @"^(\w+)\s*\[\s*""?(.*?)""?\s*\]$");
+      if (indexed.Success)
+      {
+        if (!TryGetMember(target, indexed.Groups[1].Value, out var items) || items is null) return false;
+        var item = items.GetType().GetProperty("Item", new[] { typeof(string) });
+        if (item is null) return false;
+        value = item.GetValue(items, new object[] { indexed.Groups[2].Value });
+        return true;
+      }
       var type = target.GetType();
 
       var property = type.GetProperty(name, PublicInstance);

@@ -21,6 +21,9 @@ namespace Tests
     const string EvaluateTextField = "{F28708ED-145F-4269-A75A-E592DC202F61}";
     const string OrderContent = "{91f1eafc-4804-4f9f-96ad-35be27178c36}";
     const string QueryModelObjects = "{5120229F-167B-48A3-A8F9-21111D9FE4C0}";
+    const string FilterContent = "{d6cb16a3-a3d9-4506-b5c3-f82e48fd20b9}";
+    const string EqualityFilter = "{2ec65d2f-c274-4ea9-a2a3-cb20e77b533f}";
+    const string GroupContent = "{709cb378-b1fa-4b92-aff4-8138831b0cdf}";
 
 
     /// <summary>
@@ -110,6 +113,38 @@ namespace Tests
       Set(c, 1, "Weight");
       c.OnPingDocument().NewSolution(false);
       Assert.Contains("'Weight' is not defined on", Messages(c, GH_RuntimeMessageLevel.Error));
+    }
+
+    [Fact]
+    public void AWiredUserTextKeyFiltersAndGroupsTheModelObjectsByTheirText()
+    {
+      var doc = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = doc;
+      var ids = new[] { "F30", "F60" }.Select(v =>
+      {
+        var attributes = new Rhino.DocObjects.ObjectAttributes();
+        attributes.SetUserString("fire", v);
+        return doc.Objects.AddCurve(new LineCurve(Point3d.Origin, new Point3d(1, 0, 0)), attributes);
+      }).ToArray();
+      var query = Place(QueryModelObjects);
+      var key = new Grasshopper.Kernel.Parameters.Param_String();
+      key.PersistentData.Append(new GH_String("fire"));
+      query.OnPingDocument().AddObject(key, false);
+      // The key parameter turns a wired key into the user text expression UserText["fire"].
+      var equal = Place(EqualityFilter, query.OnPingDocument());
+      equal.Params.Input[0].AddSource(key);
+      Set(equal, 1, "F60");
+      var filter = Place(FilterContent, query.OnPingDocument());
+      Wire(filter, "Content", query, query.Params.IndexOfOutputParam("Objects"));
+      Wire(filter, "Filter", equal);
+      var group = Place(GroupContent, query.OnPingDocument());
+      Wire(group, "Content", query, query.Params.IndexOfOutputParam("Objects"));
+      group.Params.Input[1].AddSource(key);
+      query.OnPingDocument().NewSolution(false);
+
+      Assert.Equal("", Problems(filter) + Problems(group));
+      Assert.Equal(new[] { ids[1] }, filter.Params.Output[0].VolatileData.AllData(true).Cast<ModelObject>().Select(x => x.Id.Value));
+      Assert.Equal(new[] { "F30", "F60" }, Values(group, 1).Select(x => x.ToString()).OrderBy(x => x));
     }
   }
 }
