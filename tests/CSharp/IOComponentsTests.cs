@@ -28,6 +28,7 @@ namespace Tests
     const string GridTexture = "{a0bd7fd9-b461-48ac-b282-9b93a6eaf35c}";
     const string QueryModelObjects = "{5120229F-167B-48A3-A8F9-21111D9FE4C0}";
     const string QueryInstalledFonts = "{c6d7093d-90a1-4cad-9533-c066222b322b}";
+    const string ModelBlockInstance = "{6354d626-df14-488d-885d-ed51b2efe97f}";
 
     static PointCloud Cloud(params Point3d[] points) => new PointCloud(points);
 
@@ -216,6 +217,54 @@ namespace Tests
       // The output is the content as it now stands in the model.
       var content = (Grasshopper.Rhinoceros.Model.ModelObject)bake.Params.Output[0].VolatileData.AllData(true).Single();
       Assert.Equal(baked.Id, content.Id);
+    }
+
+    /// <summary>A Bake Content component with its Bake input (added from its menu) set, baking what the source gives.</summary>
+    static IGH_Component Baking(IGH_Component source)
+    {
+      var bake = Place(BakeContent, source.OnPingDocument());
+      var zui = (IGH_VariableParameterComponent)bake;
+      bake.Params.RegisterInputParam(zui.CreateParameter(GH_ParameterSide.Input, 1), 1);
+      Set(bake, Input(bake, "Bake"), true);
+      bake.Params.Input[0].AddSource(source.Params.Output[0]);
+      return bake;
+    }
+
+    [Fact]
+    public void ModelObjectTakesALineAsACurveAndBakesIt()
+    {
+      var doc = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = doc;
+      var obj = Place(ModelObject);
+      Set(obj, Input(obj, "Geometry"), new GH_Line(new Line(new Point3d(0, 0, 0), new Point3d(3, 0, 0))));
+      var bake = Baking(obj);
+      obj.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(obj) + Problems(bake));
+      Assert.Equal(3.0, ((Curve)doc.Objects.Single().Geometry).GetLength(), 12);
+    }
+
+    [Fact]
+    public void BakeOfABlockInstanceAddsItsDefinitionAndTheInstance()
+    {
+      var doc = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = doc;
+      var block = Place(ModelBlockDefinition);
+      Set(block, Input(block, "Objects"), new GH_Point(new Point3d(1, 2, 3)));
+      Set(block, Input(block, "Name"), "Part");
+      var instance = Place(ModelBlockInstance, block.OnPingDocument());
+      ComponentDocument.Wire(instance, "Block Definition", block);
+      Set(instance, Input(instance, "Transform"), new GH_Transform(Transform.Translation(5, 0, 0)));
+      var obj = Place(ModelObject, block.OnPingDocument());
+      ComponentDocument.Wire(obj, "Geometry", instance);
+      var bake = Baking(obj);
+      block.OnPingDocument().NewSolution(false);
+
+      Assert.Equal("", Problems(bake));
+      var definition = doc.InstanceDefinitions.Find("Part");
+      Assert.Equal(new Point3d(1, 2, 3), ((Point)definition.GetObjects().Single().Geometry).Location);
+      var reference = (InstanceReferenceGeometry)doc.Objects.Single().Geometry;
+      Assert.Equal(definition.Id, reference.ParentIdefId);
+      Assert.Equal(Transform.Translation(5, 0, 0), reference.Xform);
     }
 
     /// <summary>A block definition of the mesh, wired into the export component writing the file.</summary>

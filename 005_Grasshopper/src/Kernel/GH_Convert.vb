@@ -740,7 +740,8 @@ Namespace Grasshopper.Kernel
     End Function
 
     ''' <summary>
-    ''' Geometry held in goo, a document object or plain geometry, as a GeometryBase.
+    ''' Geometry held in goo, a document object or plain geometry, as a GeometryBase (a point,
+    ''' line, polyline, circle or arc value as its point or curve).
     ''' </summary>
     Public Shared Function ToGeometryBase(ByVal data As Object) As GeometryBase
       Dim geometry As GeometryBase = Nothing
@@ -752,6 +753,10 @@ Namespace Grasshopper.Kernel
       If TypeOf data Is IGH_Goo Then data = DirectCast(data, IGH_Goo).ScriptVariable()
       If TypeOf data Is Rhino.DocObjects.RhinoObject Then data = DirectCast(data, Rhino.DocObjects.RhinoObject).Geometry
       If TypeOf data Is Point3d Then data = New Rhino.Geometry.Point(DirectCast(data, Point3d))
+      If TypeOf data Is Line Then data = New LineCurve(DirectCast(data, Line))
+      If TypeOf data Is Polyline Then data = New PolylineCurve(DirectCast(data, Polyline))
+      If TypeOf data Is Circle Then data = New ArcCurve(DirectCast(data, Circle))
+      If TypeOf data Is Arc Then data = New ArcCurve(DirectCast(data, Arc))
       If TypeOf data Is GeometryBase Then
         geometry = DirectCast(data, GeometryBase)
         Return True

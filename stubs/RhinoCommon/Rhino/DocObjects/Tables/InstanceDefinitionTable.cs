@@ -42,10 +42,12 @@ namespace Rhino.DocObjects.Tables
       return objs;
     }
 
+    /// <summary>Adds a definition of the geometry; an empty list adds an empty definition (its geometry is given later),
+    /// and -1 when no geometry of a given list can be added.</summary>
     public int Add(string name, string description, Point3d basePoint, IEnumerable<GeometryBase> geometry, IEnumerable<ObjectAttributes> attributes)
     {
       var objs = MakeObjects(Document, geometry, attributes, basePoint);
-      if (objs.Count == 0) return -1;
+      if (objs.Count == 0 && (geometry == null || geometry.Any())) return -1;
       var idef = new InstanceDefinition { Name = name, Description = description ?? string.Empty };
       idef.m_objects = objs;
       return AddComponent(idef);
