@@ -71,6 +71,21 @@ namespace Tests
     }
 
     [Fact]
+    public void DimAreaEndsWhenTheLeaderPointsAreCancelled()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var square = s.Doc.Objects.AddPolyline(new[] { new Point3d(0, 0, 0), new Point3d(4, 0, 0), new Point3d(4, 3, 0), new Point3d(0, 3, 0), new Point3d(0, 0, 0) });
+        // The input ends at the leader's next point: the picked square stays selected, so a command going
+        // back to its object prompt would take it again and ask for the leader over and over.
+        var run = System.Threading.Tasks.Task.Run(() => s.Run("DimArea Type=Leader " + square + " 4,3,0"));
+        Assert.True(run.Wait(TimeSpan.FromSeconds(30)));
+        Assert.Contains("Command DimArea: Cancel", s.Text);
+        Assert.Empty(s.Doc.Objects.OfType<LeaderObject>());
+      }
+    }
+
+    [Fact]
     public void DimCurveLengthAndDimVolumeMeasureTheirObjects()
     {
       using (var s = new CommandsTests.Session())

@@ -107,6 +107,27 @@ namespace Tests
     }
 
     [Fact]
+    public void ShowRadiusLabelsTheFaceOfASphereWithItsRadius()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var sphere = new Sphere(new Point3d(10, 0, 0), 5);
+        var id = s.Doc.Objects.AddBrep(sphere.ToRevSurface().ToBrep());
+        s.Run("TestShowRadius " + id + " \"\" \"\"");
+        Assert.Contains("Command TestShowRadius: Success", s.Text);
+        // Views draw nothing here: the dots are read from the command's conduit, made as the command makes
+        // it from the picked brep's faces.
+        var type = typeof(global::Commands.Commands.PointCommand).Assembly.GetType("Commands.Commands.Developer.TestShowRadiusCommand+RadiusDisplayConduit");
+        var faces = new ObjRef(s.Doc.Objects.FindId(id)).Brep().Faces.ToList();
+        var conduit = Activator.CreateInstance(type, new object[] { faces, s.Doc.ModelDistanceDisplayPrecision });
+        var dots = (System.Collections.Generic.List<(Point3d Point, string Label)>)type.GetField("_dots", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(conduit);
+        var dot = Assert.Single(dots);
+        Assert.Equal("5.000", dot.Label);
+        Assert.Equal(5.0, dot.Point.DistanceTo(sphere.Center), 6);
+      }
+    }
+
+    [Fact]
     public void HiddenLineSegmentsAddTheBoxAndItsVisibleEdges()
     {
       using (var s = new CommandsTests.Session())

@@ -76,7 +76,7 @@ namespace Commands.Commands
                 ObjRef uvobref = null;
                 rc = leader_getter.GetCurve(ref plane, ref leader_points, ref uvobref, doc, mode);
                 if (rc != Result.Success || leader_points.Count <= 1)
-                  continue;
+                  break;
                 Leader leader = Leader.Create(txt, plane, dim_style, leader_points.ToArray());
 
                 // Add leader to document

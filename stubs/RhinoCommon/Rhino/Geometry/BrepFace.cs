@@ -1,5 +1,5 @@
 // Stand-in for a face of the host's boundary representation: a planar polygon, as a surface over the
-// rectangle of its plane that holds the polygon.
+// rectangle of its plane that holds the polygon; a face that keeps a curved surface is that surface.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -86,13 +86,16 @@ namespace Rhino.Geometry
       return result;
     }
 
+    /// <summary>The curved surface the face keeps (a revolved or NURBS surface's brep); null for a flat face, which is its polygon.</summary>
+    Surface CurvedSurface => m_brep.m_face_surfaces.TryGetValue(m_index, out var s) && !s.IsPlanar() ? s : null;
     public override Interval Domain(int direction)
     {
+      if (CurvedSurface is Surface curved) return curved.Domain(direction);
       var p = FacePlane;
       var values = Loop.Select(q => { p.ClosestParameter(q, out double s, out double t); return direction == 0 ? s : t; }).ToList();
       return new Interval(values.Min(), values.Max());
     }
-    internal override Point3d Evaluate(double u, double v) { return FacePlane.PointAt(u, v); }
+    internal override Point3d Evaluate(double u, double v) { return CurvedSurface?.PointAt(u, v) ?? FacePlane.PointAt(u, v); }
     /// <summary>The parameters of the closest point: the point's own in the face's plane, held to the domain.</summary>
     public new bool ClosestPoint(Point3d testPoint, out double u, out double v)
     {
@@ -215,7 +218,13 @@ namespace Rhino.Geometry
       if (!n.Unitize()) return null;
       return new Brep(new[] { Loop.Select(q => q + n * offsetDistance) }).Faces[0];
     }
-    public Brep DuplicateFace(bool duplicateMeshes) { return new Brep(new[] { (IEnumerable<Point3d>)Loop.ToList() }); }
+    /// <summary>A one-face brep of the face's polygon that keeps the face's surface.</summary>
+    public Brep DuplicateFace(bool duplicateMeshes)
+    {
+      var brep = new Brep(new[] { (IEnumerable<Point3d>)Loop.ToList() });
+      if (m_brep.m_face_surfaces.TryGetValue(m_index, out var surface)) brep.m_face_surfaces[0] = surface;
+      return brep;
+    }
     public override Brep ToBrep() { return DuplicateFace(false); }
     public BrepLoop OuterLoop => new BrepLoop(this, m_brep.OuterOf(m_index) ?? Loop, BrepLoopType.Outer);
     /// <summary>The outer loop, then the loops of the face's holes.</summary>

@@ -42,6 +42,38 @@ namespace Rhino.Geometry
     }
     internal override GeometryBase DuplicateShallowCopy() { var s = (RevSurface)base.DuplicateShallowCopy(); s.m_curve = (Curve)m_curve.Duplicate(); return s; }
     /// <summary>
+    /// The NURBS form: each control point of the profile's NURBS form turned about the axis as a rational
+    /// quadratic arc of a quarter turn or less a span; u runs over the angle's interval (the arcs' ends at
+    /// their angles), v is the profile's parameter.
+    /// </summary>
+    public override NurbsSurface ToNurbsSurface()
+    {
+      var c = m_curve.ToNurbsCurve();
+      if (c == null) return null;
+      int spans = Math.Max(1, (int)Math.Ceiling(m_angle.Length / (Math.PI / 2) - 1e-9));
+      double step = m_angle.Length / spans, w = Math.Cos(step / 2);
+      var s = NurbsSurface.Create(3, true, 3, c.m_order, 2 * spans + 1, c.m_cv.Length);
+      s.m_knots_u = new double[2 * spans + 2];
+      for (int k = 0; k <= spans; k++) s.m_knots_u[2 * k] = s.m_knots_u[2 * k + 1] = m_angle.T0 + k * step;
+      s.m_knots_v = (double[])c.m_knots.Clone();
+      var axis = m_axis.Direction;
+      axis.Unitize();
+      for (int j = 0; j < c.m_cv.Length; j++)
+      {
+        var cv = c.m_cv[j];
+        var p = new Point3d(cv.X / cv.W, cv.Y / cv.W, cv.Z / cv.W);
+        var o = m_axis.ClosestPoint(p, false);
+        Vector3d x = p - o, y = Vector3d.CrossProduct(axis, x);
+        for (int i = 0; i <= 2 * spans; i++)
+        {
+          // the even points lie on the circle, the odd ones where the tangents of their arc's ends meet
+          double a = m_angle.T0 + i * step / 2, r = i % 2 == 0 ? 1 : 1 / w;
+          s.SetControlPoint(i, j, o + x * (r * Math.Cos(a)) + y * (r * Math.Sin(a)), (i % 2 == 0 ? 1 : w) * cv.W);
+        }
+      }
+      return s;
+    }
+    /// <summary>
     /// A one-face brep that keeps the surface (its area, volume and mesh are the surface's); the face polygon runs
     /// round the surface's four sides, curved sides sampled, so a side closed on itself (a seam) is an edge used
     /// twice, a collapsed side (a pole) no edge, and the open sides are naked.
