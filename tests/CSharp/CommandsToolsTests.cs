@@ -202,6 +202,21 @@ namespace Tests
       }
     }
     [Fact]
+    public void ScaleEachScalesASphereAboutItsCentre()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = s.Doc.Objects.AddBrep(new Sphere(new Point3d(10, 0, 0), 5).ToRevSurface().ToBrep());
+        s.Run("ScaleEach " + id + " \"\" 2 \"\"");
+        Assert.Contains("Command ScaleEach: Success", s.Text);
+        var sphere = ((BrepObject)s.Doc.Objects.FindId(id)).BrepGeometry;
+        var box = sphere.GetBoundingBox(true);
+        Assert.True(box.Min.DistanceTo(new Point3d(0, -10, -10)) < 1e-6 && box.Max.DistanceTo(new Point3d(20, 10, 10)) < 1e-6, box.Min + " / " + box.Max);
+        // The sphere's surface grows with it: 4 pi r^2 of the radius 10.
+        Assert.Equal(400 * Math.PI, AreaMassProperties.Compute(sphere).Area, 2);
+      }
+    }
+    [Fact]
     public void IsolateToViewportShowsThePickedObjectsOnlyInTheActiveViewport()
     {
       using (var s = new CommandsTests.Session())

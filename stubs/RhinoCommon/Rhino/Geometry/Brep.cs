@@ -265,17 +265,20 @@ namespace Rhino.Geometry
     }
     public double GetVolume(double relativeTolerance, double absoluteTolerance) { return GetVolume(); }
 
-    internal override IEnumerable<Point3d> DefiningPoints() { return m_faces.SelectMany(f => f); }
+    /// <summary>The faces' corners, and the points of the curved surfaces faces keep (a sphere's face runs round its seam only).</summary>
+    internal override IEnumerable<Point3d> DefiningPoints() { return m_faces.SelectMany(f => f).Concat(m_face_surfaces.Values.Where(x => !x.IsPlanar()).SelectMany(x => x.DefiningPoints())); }
     internal override void ApplyTransform(Transform xform)
     {
       foreach (var f in m_faces) for (int i = 0; i < f.Count; i++) f[i] = xform * f[i];
+      foreach (var surface in m_surfaces.Concat(m_face_surfaces.Values).Distinct()) surface.Transform(xform);
     }
-    /// <summary>A copy with the faces' surfaces, orientation, colours, material channels and holes.</summary>
+    /// <summary>A copy with copies of the faces' surfaces, orientation, colours, material channels and holes.</summary>
     internal override GeometryBase DuplicateShallowCopy()
     {
+      var copies = m_surfaces.Concat(m_face_surfaces.Values).Distinct().ToDictionary(x => x, x => (Surface)x.Duplicate());
       return new Brep(m_faces)
       {
-        m_surfaces = new List<Surface>(m_surfaces), m_face_surfaces = new Dictionary<int, Surface>(m_face_surfaces), m_reversed_faces = new HashSet<int>(m_reversed_faces),
+        m_surfaces = m_surfaces.Select(x => copies[x]).ToList(), m_face_surfaces = m_face_surfaces.ToDictionary(f => f.Key, f => copies[f.Value]), m_reversed_faces = new HashSet<int>(m_reversed_faces),
         m_face_colors = new Dictionary<int, System.Drawing.Color>(m_face_colors), m_face_material_channels = new Dictionary<int, int>(m_face_material_channels),
         m_face_holes = m_face_holes == null ? null : new Dictionary<int, (List<Point3d> Outer, List<List<Point3d>> Holes)>(m_face_holes)
       };

@@ -222,7 +222,7 @@ namespace Rhino.Geometry
     public Brep DuplicateFace(bool duplicateMeshes)
     {
       var brep = new Brep(new[] { (IEnumerable<Point3d>)Loop.ToList() });
-      if (m_brep.m_face_surfaces.TryGetValue(m_index, out var surface)) brep.m_face_surfaces[0] = surface;
+      if (m_brep.m_face_surfaces.TryGetValue(m_index, out var surface)) brep.m_face_surfaces[0] = (Surface)surface.Duplicate();
       return brep;
     }
     public override Brep ToBrep() { return DuplicateFace(false); }

@@ -214,8 +214,8 @@ namespace Rhino.Geometry
     {
       Interval u = Domain(0), v = Domain(1);
       var brep = new Brep(new[] { new[] { Evaluate(u.T0, v.T0), Evaluate(u.T1, v.T0), Evaluate(u.T1, v.T1), Evaluate(u.T0, v.T1) } });
-      // The face keeps the surface itself as its underlying surface.
-      brep.m_face_surfaces[0] = this;
+      // The face keeps a copy of the surface as its underlying surface.
+      brep.m_face_surfaces[0] = (Surface)Duplicate();
       return brep;
     }
 

@@ -97,7 +97,7 @@ namespace Rhino.Geometry
         }
       while (loop.Count > 1 && loop[0].EpsilonEquals(loop[loop.Count - 1], 1e-9)) loop.RemoveAt(loop.Count - 1);
       var brep = new Brep(new[] { loop });
-      brep.m_face_surfaces[0] = this;
+      brep.m_face_surfaces[0] = (Surface)Duplicate();
       return brep;
     }
   }
