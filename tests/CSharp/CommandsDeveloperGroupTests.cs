@@ -62,6 +62,25 @@ namespace Tests
     }
 
     [Fact]
+    public void FilletIntersectRollsABallAlongAPickedBoxEdge()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var box = s.Doc.Objects.AddBox(new Box(Plane.WorldXY, new Interval(0, 2), new Interval(0, 3), new Interval(0, 4)));
+        var brep = ((BrepObject)s.Doc.Objects.FindId(box)).BrepGeometry;
+        // The edge along y where the bottom (z = 0) and the side x = 0 meet, picked as the curve asked for.
+        int edge = Enumerable.Range(0, brep.Edges.Count).Single(i => new[] { brep.Edges[i].PointAtStart, brep.Edges[i].PointAtEnd }.All(p => p.X == 0 && p.Z == 0));
+        s.Run("testFilletIntersect " + box + ":e" + edge + " Radius=0.5 \"\"");
+        Assert.Contains("Command testFilletIntersect: Success", s.Text);
+        // The ball of radius 0.5 touches the bottom at x = 0.5 and the side at z = 0.5 all along the edge.
+        var rails = s.Doc.Objects.OfType<CurveObject>().Select(o => o.CurveGeometry).OfType<PolylineCurve>().ToArray();
+        Assert.Equal(2, rails.Length);
+        Assert.Contains(rails, r => r.TryGetPolyline(out var pl) && pl.All(p => Math.Abs(p.X - 0.5) < 1e-3 && Math.Abs(p.Z) < 1e-3));
+        Assert.Contains(rails, r => r.TryGetPolyline(out var pl) && pl.All(p => Math.Abs(p.X) < 1e-3 && Math.Abs(p.Z - 0.5) < 1e-3));
+      }
+    }
+
+    [Fact]
     public void AnalysisModePlumbingReachesTheOverridesThroughACapture()
     {
       using (var s = new CommandsTests.Session())

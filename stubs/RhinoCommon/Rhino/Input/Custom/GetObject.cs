@@ -106,8 +106,8 @@ namespace Rhino.Input.Custom
     }
     bool PiecePasses(ObjRef piece)
     {
-      // An edge is a curve too where edge curves are asked for.
-      var type = piece.Geometry() is BrepEdge ? ObjectType.EdgeFilter | ((GeometryAttributeFilter & GeometryAttributeFilter.EdgeCurve) != 0 ? ObjectType.Curve : ObjectType.None) : piece.GeometryComponentIndex.ComponentIndexType == ComponentIndexType.MeshFace ? ObjectType.MeshFace : ObjectType.Surface;
+      // An edge is a curve too where edge curves are asked for, or no attribute filter is set.
+      var type = piece.Geometry() is BrepEdge ? ObjectType.EdgeFilter | (GeometryAttributeFilter == 0 || (GeometryAttributeFilter & GeometryAttributeFilter.EdgeCurve) != 0 ? ObjectType.Curve : ObjectType.None) : piece.GeometryComponentIndex.ComponentIndexType == ComponentIndexType.MeshFace ? ObjectType.MeshFace : ObjectType.Surface;
       if (GeometryFilter != ObjectType.AnyObject && GeometryFilter != ObjectType.None && (type & GeometryFilter) == 0) return false;
       if (piece.Geometry() is BrepEdge edge && (GeometryAttributeFilter & (GeometryAttributeFilter.TrimmingBoundaryEdge | GeometryAttributeFilter.SurfaceBoundaryEdge)) != 0)
       {
