@@ -374,6 +374,22 @@ namespace Tests
     }
 
     [Fact]
+    public void PointDeviationMeasuresPointsToTheSurfaceOfASphere()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var sphere = s.Doc.Objects.AddBrep(new Sphere(Point3d.Origin, 5).ToRevSurface().ToBrep());
+        // 0.5 above the north pole, 1 off the equator at the seam and 0.3 off it on the far side.
+        var points = new[] { new Point3d(0, 0, 5.5), new Point3d(6, 0, 0), new Point3d(0, -5.3, 0) }.Select(p => s.Doc.Objects.AddPoint(p));
+        s.Run("-PointDeviation " + string.Join(" ", points) + " \"\" " + sphere + " \"\" Deviations Ignore=5 \"\" \"\"");
+        Assert.Contains("Evaluated points: 3", s.Text);
+        Assert.Contains("Average distance: 0.6", s.Text);
+        Assert.Contains("Maximum distance: 1", s.Text);
+        Assert.Contains("Minimum distance: 0.3", s.Text);
+      }
+    }
+
+    [Fact]
     public void SaveWindowLayoutCommandStoresTheLayoutUnderTheTypedName()
     {
       using (var s = new CommandsTests.Session())

@@ -74,7 +74,7 @@ namespace Rhino.Geometry
     }
     public bool IsSurface => m_faces.Count == 1;
     public int FaceCount => m_faces.Count;
-    /// <summary>The closest point on the faces (a planar polygon each).</summary>
+    /// <summary>The closest point on the faces (a planar polygon each, or the curved surface a face keeps).</summary>
     public Point3d ClosestPoint(Point3d testPoint)
     {
       return ClosestPoint(testPoint, out Point3d p, out _, out _, out _, 0, out _) ? p : Point3d.Unset;
@@ -86,6 +86,14 @@ namespace Rhino.Geometry
       for (int i = 0; i < m_faces.Count; i++)
       {
         var f = m_faces[i];
+        // A face that keeps a curved surface is that surface.
+        if (m_face_surfaces.TryGetValue(i, out var surface) && !surface.IsPlanar())
+        {
+          surface.ClosestPoint(testPoint, out double u, out double v);
+          var p = surface.PointAt(u, v);
+          if (p.DistanceTo(testPoint) < best) { best = p.DistanceTo(testPoint); closestPoint = p; ci = new ComponentIndex(ComponentIndexType.BrepFace, i); normal = surface.NormalAt(u, v); s = u; t = v; }
+          continue;
+        }
         var n = PolygonNormal(f); if (!n.Unitize()) continue;
         var plane = new Plane(f[0], n);
         var proj = plane.ClosestPoint(testPoint);

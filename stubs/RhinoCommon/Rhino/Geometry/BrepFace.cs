@@ -96,15 +96,16 @@ namespace Rhino.Geometry
       return new Interval(values.Min(), values.Max());
     }
     internal override Point3d Evaluate(double u, double v) { return CurvedSurface?.PointAt(u, v) ?? FacePlane.PointAt(u, v); }
-    /// <summary>The parameters of the closest point: the point's own in the face's plane, held to the domain.</summary>
+    /// <summary>The parameters of the closest point: the point's own in the face's plane, held to the domain (on a curved face, the surface's).</summary>
     public new bool ClosestPoint(Point3d testPoint, out double u, out double v)
     {
+      if (CurvedSurface is Surface curved) return curved.ClosestPoint(testPoint, out u, out v);
       FacePlane.ClosestParameter(testPoint, out u, out v);
       Interval du = Domain(0), dv = Domain(1);
       u = Math.Max(du.Min, Math.Min(du.Max, u)); v = Math.Max(dv.Min, Math.Min(dv.Max, v));
       return true;
     }
-    public override Vector3d NormalAt(double u, double v) { var n = Brep.PolygonNormal(Loop); n.Unitize(); return n; }
+    public override Vector3d NormalAt(double u, double v) { if (CurvedSurface is Surface curved) return curved.NormalAt(u, v); var n = Brep.PolygonNormal(Loop); n.Unitize(); return n; }
     public override bool TryGetPlane(out Plane plane, double tolerance) { var p = FacePlane; plane = p; return p.IsValid && Loop.All(q => Math.Abs(p.DistanceTo(q)) <= Math.Max(tolerance, RhinoMath.SqrtEpsilon)); }
     internal override IEnumerable<Point3d> DefiningPoints() { return Loop; }
     internal override void ApplyTransform(Transform xform) { m_brep.Transform(xform); }
