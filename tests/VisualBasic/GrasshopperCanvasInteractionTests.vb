@@ -197,6 +197,10 @@ Public Class GrasshopperCanvasInteractionTests
       IO.File.Delete(file)
     End Try
     Dim canvas As GH_Canvas = GrasshopperEditorMenuTests.Canvas
+    ' The view another test left: the origin, the picker and the place it is dragged to in sight.
+    canvas.Viewport.Zoom = 1
+    canvas.Viewport.MidPoint = New PointF(300, 170)
+    canvas.Viewport.ComputeProjection()
     Dim picker As IGH_Attributes = canvas.Document.FindObject(saved.InstanceGuid, True).Attributes
     Dim shown As IGH_Param = DirectCast(canvas.Document.FindObject(panel.InstanceGuid, True), IGH_Param)
     Dim colour As Func(Of String) = Function() shown.VolatileData.AllData(True).Single().ToString()
