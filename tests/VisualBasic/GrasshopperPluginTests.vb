@@ -45,6 +45,24 @@ Public Class GrasshopperPluginTests
   End Sub
 
   <Fact>
+  Public Sub EditorShowsItsVersionAndIsTitledByTheDocumentOnItsCanvas()
+    Assert.True(Registry.RunLine("-Grasshopper Window Show"))
+    Dim editor As Grasshopper.GUI.GH_DocumentEditor = Grasshopper.Instances.DocumentEditor
+    Dim status As Windows.Forms.StatusStrip = editor.Controls.OfType(Of Windows.Forms.StatusStrip)().Single()
+    Assert.Contains(status.Items.Cast(Of Windows.Forms.ToolStripItem)(), Function(i) i.Text = Grasshopper.Versioning.VersionString)
+    Dim canvas As Grasshopper.GUI.Canvas.GH_Canvas = Grasshopper.Instances.ActiveCanvas
+    Dim menu As Windows.Forms.MenuStrip = editor.Controls.OfType(Of Windows.Forms.MenuStrip)().Single()
+    Dim documents As Windows.Forms.ToolStripItem = menu.Items.Cast(Of Windows.Forms.ToolStripItem)().Single(Function(i) i.Name = "mnuDocuments")
+    If canvas.IsDocument Then
+      Assert.Equal("Grasshopper - " & canvas.Document.DisplayName, editor.Text)
+      Assert.Equal(canvas.Document.DisplayName, documents.Text)
+    Else
+      Assert.Equal("Grasshopper - No document…", editor.Text)
+      Assert.False(documents.Visible)
+    End If
+  End Sub
+
+  <Fact>
   Public Sub RibbonListsTheKernelInputsGraphsAndGeometryParamsUnderEnglishNames()
     Assert.True(Registry.RunLine("Grasshopper"))
     Try

@@ -14,6 +14,9 @@ Namespace Grasshopper.GUI
     Private Sub DocumentEditorLoad(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
       Ribbon.PopulateRibbon()
       RestoreDialogPositionData()
+      lblVersion.Text = Versioning.VersionString
+      UpdateMDI_Menu()
+      UpdateTitleText()
     End Sub
     ''' <summary>
     ''' Closing the window only hides it, unless the owner, the application or the system closes it
