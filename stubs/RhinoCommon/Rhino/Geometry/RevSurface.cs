@@ -74,7 +74,7 @@ namespace Rhino.Geometry
       return s;
     }
     /// <summary>
-    /// A one-face brep that keeps the surface (its area, volume and mesh are the surface's); the face polygon runs
+    /// A one-face brep that keeps a copy of the surface (its area, volume and mesh are the surface's); the face polygon runs
     /// round the surface's four sides, curved sides sampled, so a side closed on itself (a seam) is an edge used
     /// twice, a collapsed side (a pole) no edge, and the open sides are naked.
     /// </summary>
