@@ -46,6 +46,33 @@ namespace Tests
     }
 
     [Fact]
+    public void EdgeAnalysisPanelPicksTheEdgesToShowAndZoomsToThem()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = Commands.UI.EdgeAnalysis.EdgeAnalysisPanel.PanelId;
+        Panels.OpenPanel(id);
+        try
+        {
+          // The panel is shown (and so loaded) in its dock bar: picking a radio button chooses the edges.
+          var panel = (Eto.Forms.Panel)Panels.GetPanel(id, s.Doc.RuntimeSerialNumber);
+          var zoom = panel.Children.OfType<Eto.Forms.Button>().Single(b => b.Text == "Zoom");
+          Assert.False(zoom.Enabled);
+          panel.Children.OfType<Eto.Forms.RadioButton>().Single(b => b.Text == "Naked edges").Checked = true;
+          Assert.Equal(1, Rhino.ApplicationSettings.EdgeAnalysisSettings.ShowEdges);
+          Assert.True(zoom.Enabled);
+          zoom.PerformClick();
+          Assert.Contains("'_ZoomNaked", s.Text);
+        }
+        finally
+        {
+          Panels.ClosePanel(id);
+          Rhino.ApplicationSettings.EdgeAnalysisSettings.ShowEdges = 0;
+        }
+      }
+    }
+
+    [Fact]
     public void TestPropertiesPagesShowOnlyWhenTurnedOnAndCountTheSelectedObjects()
     {
       using (var s = new CommandsTests.Session())

@@ -1,6 +1,7 @@
 // Stand-in for the host's dock panel registry: registered panel types are created when opened
 // (one instance per document for per-document panels) and told when they are shown or hidden;
-// an opened Windows Forms panel is shown in a window of its own (the host's dock bar), hidden when closed.
+// an opened Windows Forms or Eto panel is shown in a window of its own (the host's dock bar, which loads
+// an Eto panel's controls as it is first shown), hidden when closed.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -15,6 +16,7 @@ namespace Rhino.UI
       public readonly Dictionary<uint, object> Instances = new Dictionary<uint, object>();
       public readonly HashSet<uint> Visible = new HashSet<uint>();
       public readonly Dictionary<uint, System.Windows.Forms.Form> Windows = new Dictionary<uint, System.Windows.Forms.Form>();
+      public readonly Dictionary<uint, Eto.Forms.Form> EtoWindows = new Dictionary<uint, Eto.Forms.Form>();
     }
     static readonly Dictionary<Guid, Registration> s_panels = new Dictionary<Guid, Registration>();
 
@@ -88,6 +90,7 @@ namespace Rhino.UI
       if (r.Visible.Add(sn))
       {
         ShowWindow(panelId, r, sn, panel as System.Windows.Forms.Control);
+        ShowEtoWindow(panelId, r, sn, panel as Eto.Forms.Control);
         (panel as IPanel)?.PanelShown(RhinoDoc.ActiveDoc.RuntimeSerialNumber, ShowPanelReason.Show);
         Show?.Invoke(null, new PanelEventArgs(panelId, RhinoDoc.ActiveDoc.RuntimeSerialNumber));
       }
@@ -113,6 +116,20 @@ namespace Rhino.UI
       }
       window.Show();
     }
+    /// <summary>Shows the Eto panel in an Eto window of its own, made on first use (none for a control placed elsewhere);
+    /// closing the window closes the panel.</summary>
+    static void ShowEtoWindow(Guid panelId, Registration r, uint sn, Eto.Forms.Control control)
+    {
+      if (control == null) return;
+      if (!r.EtoWindows.TryGetValue(sn, out var window))
+      {
+        if (control.Parent != null) return;
+        window = new Eto.Forms.Form { Title = r.Caption, ShowInTaskbar = false, Content = control };
+        window.Closing += (s, e) => { e.Cancel = true; ClosePanel(panelId); };
+        r.EtoWindows[sn] = window;
+      }
+      window.Show();
+    }
     public static Guid OpenPanel(Guid dockBarId, Guid panelId, bool makeSelectedPanel) { OpenPanel(panelId, makeSelectedPanel); return dockBarId; }
     public static void OpenPanel(Type panelType) { OpenPanel(PanelId(panelType)); }
     public static Guid PanelDockBar(Guid panelId) { return IsPanelVisible(panelId) ? panelId : Guid.Empty; }
@@ -128,6 +145,7 @@ namespace Rhino.UI
       if (r.Visible.Remove(sn) && r.Instances.TryGetValue(sn, out var panel))
       {
         if (r.Windows.TryGetValue(sn, out var window)) window.Hide();
+        if (r.EtoWindows.TryGetValue(sn, out var etoWindow)) etoWindow.Visible = false;
         (panel as IPanel)?.PanelHidden(RhinoDoc.ActiveDoc.RuntimeSerialNumber, ShowPanelReason.Hide);
         Closed?.Invoke(null, new PanelEventArgs(panelId, RhinoDoc.ActiveDoc.RuntimeSerialNumber));
       }
