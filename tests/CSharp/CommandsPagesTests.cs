@@ -73,6 +73,47 @@ namespace Tests
     }
 
     [Fact]
+    public void EmapPanelBrowsesToAnImageThatJoinsTheThumbnailsAndDeletesIt()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = Commands.UI.EmapAnalysis.EmapAnalysisPanel.PanelId;
+        var files = Rhino.ApplicationSettings.EmapAnalysisSettings.GetFileNames();
+        var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "emap-" + Guid.NewGuid().ToString("N") + ".png");
+        new System.Drawing.Bitmap(4, 4).Save(file, System.Drawing.Imaging.ImageFormat.Png);
+        EventHandler<Eto.Headless.ShowingEventArgs> pick = (sender, e) =>
+        {
+          if (e.Widget is Eto.Forms.OpenFileDialog) { e.Handler.Set("Filenames", new[] { file }); e.Result = Eto.Forms.DialogResult.Ok; }
+        };
+        Panels.OpenPanel(id);
+        Eto.Headless.HeadlessPlatform.Showing += pick;
+        try
+        {
+          var panel = (Eto.Forms.Panel)Panels.GetPanel(id, s.Doc.RuntimeSerialNumber);
+          Func<int> thumbnails = () => panel.Children.Count(c => c.GetType() == typeof(Eto.Forms.Drawable));
+          int before = thumbnails();
+          Func<string, Rhino.UI.Controls.ImageButton> button = tip => panel.Children.OfType<Rhino.UI.Controls.ImageButton>().Single(b => b.ToolTip == tip);
+          button("Browse").PerformClick();
+          Assert.Equal(file, Rhino.ApplicationSettings.EmapAnalysisSettings.FileName);
+          Assert.Contains(file, Rhino.ApplicationSettings.EmapAnalysisSettings.GetFileNames());
+          Assert.Equal(before + 1, thumbnails());
+
+          button("Delete").PerformClick();
+          Assert.DoesNotContain(file, Rhino.ApplicationSettings.EmapAnalysisSettings.GetFileNames());
+          Assert.Equal(before, thumbnails());
+        }
+        finally
+        {
+          Eto.Headless.HeadlessPlatform.Showing -= pick;
+          Panels.ClosePanel(id);
+          Rhino.ApplicationSettings.EmapAnalysisSettings.FileName = files[0];
+          Rhino.ApplicationSettings.EmapAnalysisSettings.SetFileNames(files);
+          System.IO.File.Delete(file);
+        }
+      }
+    }
+
+    [Fact]
     public void TestPropertiesPagesShowOnlyWhenTurnedOnAndCountTheSelectedObjects()
     {
       using (var s = new CommandsTests.Session())

@@ -1,4 +1,4 @@
-// Stand-in for the host's environment map analysis settings: the image files offered, kept for the session.
+// Stand-in for the host's environment map analysis settings: the image files offered (the one set in use joins them), kept for the session.
 using System.Collections.Generic;
 
 namespace Rhino.ApplicationSettings
@@ -9,7 +9,9 @@ namespace Rhino.ApplicationSettings
     public static string[] GetDefaultFileNames() { return new[] { "Emap1.jpg", "Emap2.jpg", "Emap3.jpg" }; }
     public static string[] GetFileNames() { return (string[])s_files.Clone(); }
     public static void SetFileNames(IEnumerable<string> fileNames) { s_files = new List<string>(fileNames).ToArray(); }
-    public static string FileName { get; set; } = "Emap1.jpg";
+    static string s_file = "Emap1.jpg";
+    /// <summary>The image file in use; one not offered yet joins the files offered.</summary>
+    public static string FileName { get { return s_file; } set { s_file = value; if (System.Array.IndexOf(s_files, value) < 0) SetFileNames(new List<string>(s_files) { value }); } }
     public static bool BlendWithObjectColor { get; set; }
     public static bool ShowIsoparams { get; set; }
   }
