@@ -114,6 +114,36 @@ namespace Tests
     }
 
     [Fact]
+    public void SoftTransformPanelSetsTheShapeAndDistanceAndRestoresTheDefaults()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = typeof(Commands.UI.SoftTransformPanel).GUID;
+        Panels.OpenPanel(id);
+        try
+        {
+          var panel = (Eto.Forms.Panel)Panels.GetPanel(id, s.Doc.RuntimeSerialNumber);
+          panel.Children.OfType<Eto.Forms.RadioButton>().Single(b => b.Text == "Along object").Checked = true;
+          // A click on the fourth segment (Sharp) selects it, as the platform does.
+          var shape = panel.Children.OfType<Eto.Forms.SegmentedButton>().Single();
+          Assert.Equal("Sharp", shape.Items[3].ToolTip);
+          shape.SelectedIndex = 3;
+          Assert.True(Rhino.ApplicationSettings.SoftTransformSettings.MeasureDistanceAlong);
+          Assert.Equal(3, Rhino.ApplicationSettings.SoftTransformSettings.Shape);
+
+          panel.Children.OfType<Rhino.UI.Controls.ImageButton>().Single(b => b.ToolTip == "Restore Defaults").PerformClick();
+          Assert.Equal(0, Rhino.ApplicationSettings.SoftTransformSettings.Shape);
+          Assert.Equal(0, shape.SelectedIndex);
+        }
+        finally
+        {
+          Panels.ClosePanel(id);
+          Rhino.ApplicationSettings.SoftTransformSettings.RestoreDefaults();
+        }
+      }
+    }
+
+    [Fact]
     public void TestPropertiesPagesShowOnlyWhenTurnedOnAndCountTheSelectedObjects()
     {
       using (var s = new CommandsTests.Session())

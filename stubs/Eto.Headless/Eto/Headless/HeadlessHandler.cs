@@ -104,7 +104,8 @@ namespace Eto.Headless
         return;
       }
       if (had ? Equals(old, value) : value == null) return;
-      Raise("On" + name + "Changed", EventArgs.Empty);
+      // a segmented button tells of a new selection through the callback of its selected indexes
+      if (!Raise("On" + name + "Changed", EventArgs.Empty) && name == "SelectedIndex") Raise("OnSelectedIndexesChanged", EventArgs.Empty);
     }
 
     /// <summary>Calls the widget's callback of that name (as a native control does when the user acts).</summary>
