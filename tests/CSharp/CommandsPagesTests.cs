@@ -46,6 +46,104 @@ namespace Tests
     }
 
     [Fact]
+    public void EdgeAnalysisPanelPicksTheEdgesToShowAndZoomsToThem()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = Commands.UI.EdgeAnalysis.EdgeAnalysisPanel.PanelId;
+        Panels.OpenPanel(id);
+        try
+        {
+          // The panel is shown (and so loaded) in its dock bar: picking a radio button chooses the edges.
+          var panel = (Eto.Forms.Panel)Panels.GetPanel(id, s.Doc.RuntimeSerialNumber);
+          var zoom = panel.Children.OfType<Eto.Forms.Button>().Single(b => b.Text == "Zoom");
+          Assert.False(zoom.Enabled);
+          panel.Children.OfType<Eto.Forms.RadioButton>().Single(b => b.Text == "Naked edges").Checked = true;
+          Assert.Equal(1, Rhino.ApplicationSettings.EdgeAnalysisSettings.ShowEdges);
+          Assert.True(zoom.Enabled);
+          zoom.PerformClick();
+          Assert.Contains("'_ZoomNaked", s.Text);
+        }
+        finally
+        {
+          Panels.ClosePanel(id);
+          Rhino.ApplicationSettings.EdgeAnalysisSettings.ShowEdges = 0;
+        }
+      }
+    }
+
+    [Fact]
+    public void EmapPanelBrowsesToAnImageThatJoinsTheThumbnailsAndDeletesIt()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = Commands.UI.EmapAnalysis.EmapAnalysisPanel.PanelId;
+        var files = Rhino.ApplicationSettings.EmapAnalysisSettings.GetFileNames();
+        var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "emap-" + Guid.NewGuid().ToString("N") + ".png");
+        new System.Drawing.Bitmap(4, 4).Save(file, System.Drawing.Imaging.ImageFormat.Png);
+        EventHandler<Eto.Headless.ShowingEventArgs> pick = (sender, e) =>
+        {
+          if (e.Widget is Eto.Forms.OpenFileDialog) { e.Handler.Set("Filenames", new[] { file }); e.Result = Eto.Forms.DialogResult.Ok; }
+        };
+        Panels.OpenPanel(id);
+        Eto.Headless.HeadlessPlatform.Showing += pick;
+        try
+        {
+          var panel = (Eto.Forms.Panel)Panels.GetPanel(id, s.Doc.RuntimeSerialNumber);
+          Func<int> thumbnails = () => panel.Children.Count(c => c.GetType() == typeof(Eto.Forms.Drawable));
+          int before = thumbnails();
+          Func<string, Rhino.UI.Controls.ImageButton> button = tip => panel.Children.OfType<Rhino.UI.Controls.ImageButton>().Single(b => b.ToolTip == tip);
+          button("Browse").PerformClick();
+          Assert.Equal(file, Rhino.ApplicationSettings.EmapAnalysisSettings.FileName);
+          Assert.Contains(file, Rhino.ApplicationSettings.EmapAnalysisSettings.GetFileNames());
+          Assert.Equal(before + 1, thumbnails());
+
+          button("Delete").PerformClick();
+          Assert.DoesNotContain(file, Rhino.ApplicationSettings.EmapAnalysisSettings.GetFileNames());
+          Assert.Equal(before, thumbnails());
+        }
+        finally
+        {
+          Eto.Headless.HeadlessPlatform.Showing -= pick;
+          Panels.ClosePanel(id);
+          Rhino.ApplicationSettings.EmapAnalysisSettings.FileName = files[0];
+          Rhino.ApplicationSettings.EmapAnalysisSettings.SetFileNames(files);
+          System.IO.File.Delete(file);
+        }
+      }
+    }
+
+    [Fact]
+    public void SoftTransformPanelSetsTheShapeAndDistanceAndRestoresTheDefaults()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = typeof(Commands.UI.SoftTransformPanel).GUID;
+        Panels.OpenPanel(id);
+        try
+        {
+          var panel = (Eto.Forms.Panel)Panels.GetPanel(id, s.Doc.RuntimeSerialNumber);
+          panel.Children.OfType<Eto.Forms.RadioButton>().Single(b => b.Text == "Along object").Checked = true;
+          // A click on the fourth segment (Sharp) selects it, as the platform does.
+          var shape = panel.Children.OfType<Eto.Forms.SegmentedButton>().Single();
+          Assert.Equal("Sharp", shape.Items[3].ToolTip);
+          shape.SelectedIndex = 3;
+          Assert.True(Rhino.ApplicationSettings.SoftTransformSettings.MeasureDistanceAlong);
+          Assert.Equal(3, Rhino.ApplicationSettings.SoftTransformSettings.Shape);
+
+          panel.Children.OfType<Rhino.UI.Controls.ImageButton>().Single(b => b.ToolTip == "Restore Defaults").PerformClick();
+          Assert.Equal(0, Rhino.ApplicationSettings.SoftTransformSettings.Shape);
+          Assert.Equal(0, shape.SelectedIndex);
+        }
+        finally
+        {
+          Panels.ClosePanel(id);
+          Rhino.ApplicationSettings.SoftTransformSettings.RestoreDefaults();
+        }
+      }
+    }
+
+    [Fact]
     public void TestPropertiesPagesShowOnlyWhenTurnedOnAndCountTheSelectedObjects()
     {
       using (var s = new CommandsTests.Session())
