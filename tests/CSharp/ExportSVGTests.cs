@@ -42,10 +42,11 @@ namespace Tests
     {
       // The export plug-ins loaded beside the host's commands plug-in, as at the host's start: the
       // component finds each by its file type.
-      var registry = new Host.CommandRegistry();
-      registry.LoadAssembly(typeof(Commands.CommandsPlugIn).Assembly, new StringWriter());
-      registry.LoadAssembly(typeof(ExportPDF.ExportPdfPlugIn).Assembly, new StringWriter());
-      registry.LoadAssembly(typeof(Export_SVG.ExportSvgPlugIn).Assembly, new StringWriter());
+      using (var s = new CommandsTests.Session())
+      {
+        s.Registry.LoadAssembly(typeof(ExportPDF.ExportPdfPlugIn).Assembly, new StringWriter());
+        s.Registry.LoadAssembly(typeof(Export_SVG.ExportSvgPlugIn).Assembly, new StringWriter());
+      }
       var folder = Path.Combine(Path.GetTempPath(), "svg_" + Guid.NewGuid().ToString("N"));
       Directory.CreateDirectory(folder);
       try
