@@ -34,6 +34,23 @@ namespace Tests
     }
 
     [Fact]
+    public void ConvertUnitsScalesASphereWithItsSurface()
+    {
+      // A sphere of radius 1 about (5, 0, 0) from feet to inches: area 144 * 4 pi about (60, 0, 0); the input stays.
+      var sphere = new Grasshopper.Kernel.Types.GH_Surface(new Rhino.Geometry.Sphere(new Rhino.Geometry.Point3d(5, 0, 0), 1).ToRevSurface());
+      var c = PlaceAll(ConvertUnits);
+      Set(c, Input(c, "Data"), sphere);
+      Set(c, Input(c, "Source"), new ModelUnitSystem(ModelUnitSystem.Value.Feet));
+      Set(c, Input(c, "Target"), new ModelUnitSystem(ModelUnitSystem.Value.Inches));
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      var area = Rhino.Geometry.AreaMassProperties.Compute((Rhino.Geometry.Brep)Values(c, 0).Single());
+      Assert.Equal(4 * System.Math.PI, area.Area / 144, 4);
+      Assert.Equal(60.0, area.Centroid.X, 4);
+      Assert.Equal(4 * System.Math.PI, Rhino.Geometry.AreaMassProperties.Compute(sphere.Value).Area, 4);
+    }
+
+    [Fact]
     public void UnitSystemScalesFeetByAFactor()
     {
       var c = PlaceAll(UnitSystemComponent);

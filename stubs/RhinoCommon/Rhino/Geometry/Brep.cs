@@ -269,6 +269,10 @@ namespace Rhino.Geometry
     internal override void ApplyTransform(Transform xform)
     {
       foreach (var f in m_faces) for (int i = 0; i < f.Count; i++) f[i] = xform * f[i];
+      // the kept surfaces move with the faces (as copies: a duplicate shares them with its original)
+      var moved = m_surfaces.Concat(m_face_surfaces.Values).Distinct().ToDictionary(x => x, x => { var c = (Surface)x.Duplicate(); c.Transform(xform); return c; });
+      m_surfaces = m_surfaces.Select(x => moved[x]).ToList();
+      m_face_surfaces = m_face_surfaces.ToDictionary(f => f.Key, f => moved[f.Value]);
     }
     /// <summary>A copy with the faces' surfaces, orientation, colours, material channels and holes.</summary>
     internal override GeometryBase DuplicateShallowCopy()
