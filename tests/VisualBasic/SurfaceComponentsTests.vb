@@ -90,6 +90,19 @@ Public Class SurfaceComponentsTests
   End Sub
 
   <Fact>
+  Public Sub BoundingBoxHoldsTheWholeSphere()
+    ' The sphere of radius 2 about (1, 0, 0) fills the box from (-1, -2, -2) to (3, 2, 2).
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim sphere As IGH_Component = Place("{DABC854D-F50E-408a-B001-D043C7DE151D}", document, New GH_Plane(New Plane(New Point3d(1, 0, 0), Vector3d.ZAxis)), New GH_Number(2))
+    Dim bbox As IGH_Component = Place("{0BB3D234-9097-45db-9998-621639C87D3B}", document)
+    bbox.Params.Input(0).AddSource(sphere.Params.Output(0))
+    document.NewSolution(False)
+    Dim box As Box = CType(Values(bbox, 0).Single(), Box)
+    Assert.True(box.PointAt(0, 0, 0).DistanceTo(New Point3d(-1, -2, -2)) < 0.000001, box.PointAt(0, 0, 0).ToString())
+    Assert.True(box.PointAt(1, 1, 1).DistanceTo(New Point3d(3, 2, 2)) < 0.000001, box.PointAt(1, 1, 1).ToString())
+  End Sub
+
+  <Fact>
   Public Sub VolumeOfASavedDocumentMeasuresASphereAndACappedCylinderOnTheirSurfaces()
     ' The sphere of radius 2 holds 32 pi / 3; the cylinder of radius 1 and length 3, its ends capped by Cap
     ' Holes, holds 3 pi with its centroid halfway up. The document is saved and opened again, as a user does.

@@ -265,7 +265,8 @@ namespace Rhino.Geometry
     }
     public double GetVolume(double relativeTolerance, double absoluteTolerance) { return GetVolume(); }
 
-    internal override IEnumerable<Point3d> DefiningPoints() { return m_faces.SelectMany(f => f); }
+    /// <summary>The faces' corners and the points of the surfaces the faces keep (a curved face bulges out of its polygon).</summary>
+    internal override IEnumerable<Point3d> DefiningPoints() { return m_faces.SelectMany(f => f).Concat(m_face_surfaces.Where(f => f.Key < m_faces.Count).SelectMany(f => f.Value.DefiningPoints())); }
     internal override void ApplyTransform(Transform xform)
     {
       foreach (var f in m_faces) for (int i = 0; i < f.Count; i++) f[i] = xform * f[i];
