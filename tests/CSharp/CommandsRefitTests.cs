@@ -72,6 +72,21 @@ namespace Tests
     }
 
     [Fact]
+    public void SplitRefitSurfaceCutsAlongAnArcWithBothSidesCurved()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // The arc through (-1,4), (5,7) and (11,4), 3 above the square: about 64 of it lies below the arc, 36 above
+        // (the arc's chord across the square would give 50.9 and 49.1).
+        AddNamed(s, Brep.CreateFromCornerPoints(new Point3d(0, 0, 0), new Point3d(10, 0, 0), new Point3d(10, 10, 0), new Point3d(0, 10, 0), 0.001), "Srf");
+        AddNamed(s, new ArcCurve(new Arc(new Point3d(-1, 4, 3), new Point3d(5, 7, 3), new Point3d(11, 4, 3))), "Crv");
+        s.Run("-SplitRefitSurface Srf Crv Degree=3 \"\"");
+        Assert.Contains("Command SplitRefitSurface: Success", s.Text);
+        Assert.Equal(new[] { 36.0, 64.0, 100.0 }, Breps(s).Select(b => Math.Round(b.GetArea())).OrderBy(a => a).ToArray());
+      }
+    }
+
+    [Fact]
     public void FitCurveToSurfaceAddsTheCurveProjectedAndFittedAcrossTheSurface()
     {
       using (var s = new CommandsTests.Session())

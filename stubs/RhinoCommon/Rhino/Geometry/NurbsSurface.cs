@@ -209,15 +209,8 @@ namespace Rhino.Geometry
 
     /// <summary>The rational sphere: u is longitude (0 to 2 pi), v latitude (-pi/2 to pi/2).</summary>
     public override NurbsSurface ToNurbsSurface() { return (NurbsSurface)Duplicate(); }
-    /// <summary>A one-face brep; breps hold polygon faces, so the face runs through the surface's four corners.</summary>
-    public override Brep ToBrep()
-    {
-      Interval u = Domain(0), v = Domain(1);
-      var brep = new Brep(new[] { new[] { Evaluate(u.T0, v.T0), Evaluate(u.T1, v.T0), Evaluate(u.T1, v.T1), Evaluate(u.T0, v.T1) } });
-      // The face keeps the surface itself as its underlying surface.
-      brep.m_face_surfaces[0] = this;
-      return brep;
-    }
+    /// <summary>A one-face brep that keeps the surface, its face running round the surface's sides (RevSurface.SidesBrep).</summary>
+    public override Brep ToBrep() { return RevSurface.SidesBrep(this); }
 
     public static NurbsSurface CreateFromSphere(Sphere sphere)
     {

@@ -46,16 +46,18 @@ namespace Rhino.Geometry
     /// round the surface's four sides, curved sides sampled, so a side closed on itself (a seam) is an edge used
     /// twice, a collapsed side (a pole) no edge, and the open sides are naked.
     /// </summary>
-    public override Brep ToBrep()
+    public override Brep ToBrep() { return SidesBrep(this); }
+    /// <summary>The brep of any surface made so (a NURBS surface's too).</summary>
+    internal static Brep SidesBrep(Surface surface)
     {
       const int n = 1024;
-      Interval u = Domain(0), v = Domain(1);
+      Interval u = surface.Domain(0), v = surface.Domain(1);
       var loop = new List<Point3d>();
       for (int side = 0; side < 4; side++)
         for (int i = 0; i <= n; i++)
         {
           double t = (double)i / n;
-          var p = side == 0 ? Evaluate(u.ParameterAt(t), v.T0) : side == 1 ? Evaluate(u.T1, v.ParameterAt(t)) : side == 2 ? Evaluate(u.ParameterAt(1 - t), v.T1) : Evaluate(u.T0, v.ParameterAt(1 - t));
+          var p = side == 0 ? surface.Evaluate(u.ParameterAt(t), v.T0) : side == 1 ? surface.Evaluate(u.T1, v.ParameterAt(t)) : side == 2 ? surface.Evaluate(u.ParameterAt(1 - t), v.T1) : surface.Evaluate(u.T0, v.ParameterAt(1 - t));
           int k = loop.Count;
           if (k > 0 && p.EpsilonEquals(loop[k - 1], 1e-9)) continue;
           // a point going on in line with the last two replaces the last (straight sides keep their ends only)
@@ -65,7 +67,7 @@ namespace Rhino.Geometry
         }
       while (loop.Count > 1 && loop[0].EpsilonEquals(loop[loop.Count - 1], 1e-9)) loop.RemoveAt(loop.Count - 1);
       var brep = new Brep(new[] { loop });
-      brep.m_face_surfaces[0] = this;
+      brep.m_face_surfaces[0] = surface;
       return brep;
     }
   }
