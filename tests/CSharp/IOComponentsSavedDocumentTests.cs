@@ -119,7 +119,10 @@ namespace Tests
           var index = model.AllLayers.Single(x => x.Name == "IO_Layer_A").Index;
           Assert.Equal(new[] { "PtA", "PtB" }, model.Objects.Select(x => x.Attributes.Name).OrderBy(x => x));
           Assert.All(model.Objects, x => Assert.Equal(index, x.Attributes.LayerIndex));
-          Assert.Equal(new[] { "PtA", "PtB" }, Rhino.FileIO.File3dm.Read(blockFile).Objects.Select(x => x.Attributes.Name).OrderBy(x => x));
+          var blockModel = Rhino.FileIO.File3dm.Read(blockFile);
+          Assert.Equal(new[] { "PtA", "PtB" }, blockModel.Objects.Select(x => x.Attributes.Name).OrderBy(x => x));
+          // The block's objects stay on their layer, though the exporter deletes the file's default layer before it.
+          Assert.All(blockModel.Objects, x => Assert.Equal("IO_Layer_A", blockModel.AllLayers.FindIndex(x.Attributes.LayerIndex)?.Name));
         }
         finally { System.IO.File.Delete(file); System.IO.File.Delete(blockFile); }
       }

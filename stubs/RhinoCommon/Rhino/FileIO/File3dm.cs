@@ -113,7 +113,13 @@ namespace Rhino.FileIO
             LayerStyle = idef.LayerStyle, SkipNestedLinkedDefinitions = idef.SkipNestedLinkedDefinitions, UnitSystem = idef.UnitSystem
           });
       foreach (var obj in doc.Objects)
-        if (obj.Geometry != null && !obj.IsDeleted) file.Objects.Add(obj.Id, obj.Geometry, obj.Attributes);
+        if (obj.Geometry != null && !obj.IsDeleted)
+        {
+          // the file numbers its layers without the deleted ones: the object's layer by its file index
+          var attributes = obj.Attributes?.Duplicate();
+          if (attributes != null) attributes.LayerIndex = file.AllLayers.FindId(doc.Layers.FindIndex(attributes.LayerIndex)?.Id ?? System.Guid.Empty)?.Index ?? 0;
+          file.Objects.Add(obj.Id, obj.Geometry, attributes);
+        }
       foreach (var page in doc.Views.GetPageViews())
         file.AddPageView(new DocObjects.ViewInfo(page.MainViewport) { Name = page.PageName }, page.PageWidth, page.PageHeight);
       foreach (var layout in doc.HeadlessLayouts) file.AddPageView(layout.Item1, layout.Item2, layout.Item3);
