@@ -17,6 +17,7 @@ namespace Tests
   public class IOComponentsSavedDocumentTests
   {
     const string ModelLayerComponent = "{b4610792-5911-4b2e-b564-724d9b5b1494}";
+    const string ContentIdentity = "{F03F9435-810E-4AFA-8A9B-ED4132554730}";
     const string ModelObjectComponent = "{d7071c97-bc7f-4966-beba-b7110064eebf}";
     const string BakeContent = "{1FAE4C7A-D84A-4F04-8400-179E13193381}";
     const string QueryModelLayers = "{1778F81A-DBAB-422C-9D84-98A5F6D260FB}";
@@ -148,6 +149,36 @@ namespace Tests
         var material = s.Doc.Materials[attributes.MaterialIndex];
         Assert.Equal("IO_Glass", material.Name);
         Assert.Equal("IO_Glass", s.Doc.RenderMaterials.Find(material.RenderMaterialInstanceId).Name);
+      }
+    }
+
+    [Fact]
+    public void BakeOfASavedDocumentUpdatesTheMaterialItTracks()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var glass = PlaceAll(GlassMaterial);
+        Set(glass, Input(glass, "Name"), "IO_Glass");
+        var identity = PlaceAll(ContentIdentity, glass.OnPingDocument());
+        Wire(identity, "Content", glass);
+        Set(identity, Input(identity, "Tags"), "wood");
+        var render = PlaceAll(RenderAttributes, glass.OnPingDocument());
+        Wire(render, "Object Material", identity);
+        var obj = Place(ModelObjectComponent, glass.OnPingDocument());
+        Set(obj, Input(obj, "Geometry"), new Point3d(1, 2, 3));
+        Wire(obj, "Render", render);
+        var bake = Baking(obj);
+        var opened = Solved(glass.OnPingDocument());
+        Assert.Equal("wood", s.Doc.RenderMaterials.Single().Tags);
+        // Baked again (Update) without the tags: the material the bake tracks is replaced, not left with its old tags.
+        var untagged = Opened(opened, identity);
+        Set(untagged, Input(untagged, "Tags"));
+        opened.NewSolution(false);
+        Assert.Equal("", Problems(Opened(opened, bake)));
+        var material = s.Doc.RenderMaterials.Single();
+        Assert.Equal("IO_Glass", material.Name);
+        Assert.True(string.IsNullOrEmpty(material.Tags), material.Tags);
+        Assert.Equal(material.Id, s.Doc.Materials[s.Doc.Objects.Single().Attributes.MaterialIndex].RenderMaterialInstanceId);
       }
     }
 

@@ -183,12 +183,11 @@ Namespace Grasshopper.Rhinoceros
                 Dim values As String() = s.Split(ControlChars.Lf)
                 Dim info As TrackInfo = TrackInfo.Empty
                 If (values.Length > 0) Then info.CacheName = values(0)
-                ' A failed Integer.TryParse still writes 0 into the field. An empty field
-                ' therefore reads back as 0, while a field missing because the string has fewer
-                ' parts keeps the Integer.MinValue from Empty.
-                If (values.Length > 1) Then Integer.TryParse(values(1), NumberStyles.Integer, provider, info.Branch)
-                If (values.Length > 2) Then Integer.TryParse(values(2), NumberStyles.Integer, provider, info.Index)
-                If (values.Length > 3) Then Integer.TryParse(values(3), NumberStyles.Integer, provider, info.Secondary)
+                ' An empty field (an unset number, as the formatter writes it) or a missing one
+                ' keeps the Integer.MinValue from Empty.
+                If (values.Length > 1) AndAlso values(1) <> "" Then Integer.TryParse(values(1), NumberStyles.Integer, provider, info.Branch)
+                If (values.Length > 2) AndAlso values(2) <> "" Then Integer.TryParse(values(2), NumberStyles.Integer, provider, info.Index)
+                If (values.Length > 3) AndAlso values(3) <> "" Then Integer.TryParse(values(3), NumberStyles.Integer, provider, info.Secondary)
                 ' Only the hyphenated "D" form is accepted, which is the form Guid.ToString()
                 ' writes in the formatter. Any other form leaves Id as Guid.Empty.
                 If (values.Length > 4) Then Guid.TryParseExact(values(4), "D", info.Id)

@@ -38,6 +38,8 @@ namespace Rhino.Render
       int i = m_items.IndexOf(oldContent);
       if (i < 0 || newContent == null || newContent.DocumentOwner != null) return false;
       newContent.DocumentOwner = Document;
+      // the new content takes the place and the identity of the old one
+      newContent.Id = oldContent.Id;
       m_items[i] = newContent;
       oldContent.DocumentOwner = null;
       RenderContent.RaiseReplaced(newContent);
