@@ -125,6 +125,9 @@ public sealed class CodeEditor : IDisposable
       return false;
 
     SetModified(false);
+    // Saved into another file, the code takes that file's name as its title.
+    if (saveAs is not null)
+      Modified?.Invoke(this, EventArgs.Empty);
     return true;
   }
 
@@ -234,7 +237,7 @@ public sealed class CodeEditor : IDisposable
       FoundMatches = Array.Empty<(string[], int, int, int, int, bool)>();
       return;
     }
-    FoundMatches = Control.FindMatchesAsync(criteria.SearchTerm, criteria.IsRegex, criteria.IsCaseSensitive, false).Result.ToList();
+    FoundMatches = Control.FindMatchesAsync(criteria.SearchTerm, criteria.IsRegex, criteria.IsCaseSensitive, false, false).Result.ToList();
   }
 
   public void ApplyTheme(Theme theme)
