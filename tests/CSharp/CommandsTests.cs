@@ -38,6 +38,8 @@ namespace Tests
           s_registry.LoadAssembly(typeof(global::Commands.Commands.PointCommand).Assembly, Output);
           s_registry.LoadAssembly(typeof(Host.CommandRegistry).Assembly, Output);
         }
+        // Another test's host may have taken the script runner since: the macros of this session's commands run in its host.
+        Rhino.RhinoApp.ScriptRunner = (Func<string, bool>)Delegate.CreateDelegate(typeof(Func<string, bool>), s_registry, "RunScript");
         Doc = new RhinoDoc();
         RhinoDoc.ActiveDoc = Doc;
       }

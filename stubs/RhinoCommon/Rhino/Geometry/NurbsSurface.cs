@@ -210,7 +210,7 @@ namespace Rhino.Geometry
     /// <summary>The rational sphere: u is longitude (0 to 2 pi), v latitude (-pi/2 to pi/2).</summary>
     public override NurbsSurface ToNurbsSurface() { return (NurbsSurface)Duplicate(); }
     /// <summary>A one-face brep that keeps the surface, its face running round the surface's sides (RevSurface.SidesBrep).</summary>
-    public override Brep ToBrep() { return RevSurface.SidesBrep(this); }
+    public override Brep ToBrep() { return RevSurface.SidesBrep(this, 64); }
 
     public static NurbsSurface CreateFromSphere(Sphere sphere)
     {

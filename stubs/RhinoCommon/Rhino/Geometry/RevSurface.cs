@@ -79,10 +79,9 @@ namespace Rhino.Geometry
     /// twice, a collapsed side (a pole) no edge, and the open sides are naked.
     /// </summary>
     public override Brep ToBrep() { return SidesBrep(this); }
-    /// <summary>The brep of any surface made so (a NURBS surface's too).</summary>
-    internal static Brep SidesBrep(Surface surface)
+    /// <summary>The brep of any surface made so (a NURBS surface's too), each curved side sampled at n steps.</summary>
+    internal static Brep SidesBrep(Surface surface, int n = 1024)
     {
-      const int n = 1024;
       Interval u = surface.Domain(0), v = surface.Domain(1);
       var loop = new List<Point3d>();
       for (int side = 0; side < 4; side++)
