@@ -367,6 +367,10 @@ Public Class GrasshopperEditorObjectsTests
     Finally
       System.IO.File.Delete(file)
     End Try
+    ' The view another test left: the parameter and its panel in sight.
+    M.Canvas.Viewport.Zoom = 1
+    M.Canvas.Viewport.MidPoint = New PointF(250, 120)
+    M.Canvas.Viewport.ComputeProjection()
     Return M.Canvas.Document.Objects.OfType(Of GH_Panel)().Single()
   End Function
   ''' <summary>Right-clicks the parameter on the canvas and clicks the Manage collection item of its menu; the dialog is answered meanwhile.</summary>
