@@ -29,6 +29,8 @@ namespace Tests
     const string QueryModelObjects = "{5120229F-167B-48A3-A8F9-21111D9FE4C0}";
     const string QueryInstalledFonts = "{c6d7093d-90a1-4cad-9533-c066222b322b}";
     const string ModelBlockInstance = "{6354d626-df14-488d-885d-ed51b2efe97f}";
+    const string QueryModelBlockDefinitions = "{960a32ab-3e64-4075-855d-df701ee924e7}";
+    const string ExplodeObject = "{f0574152-cab4-49e4-8b48-f02326970625}";
 
     static PointCloud Cloud(params Point3d[] points) => new PointCloud(points);
 
@@ -265,6 +267,45 @@ namespace Tests
       var reference = (InstanceReferenceGeometry)doc.Objects.Single().Geometry;
       Assert.Equal(definition.Id, reference.ParentIdefId);
       Assert.Equal(Transform.Translation(5, 0, 0), reference.Xform);
+    }
+
+    /// <summary>The block "Part" (a point at 1,2,3) and an instance of it moved by 5 along x, baked into a new active document.</summary>
+    static IGH_Component BakedBlockInstance()
+    {
+      Rhino.RhinoDoc.ActiveDoc = new Rhino.RhinoDoc();
+      var block = Place(ModelBlockDefinition);
+      Set(block, Input(block, "Objects"), new GH_Point(new Point3d(1, 2, 3)));
+      Set(block, Input(block, "Name"), "Part");
+      var instance = Place(ModelBlockInstance, block.OnPingDocument());
+      ComponentDocument.Wire(instance, "Block Definition", block);
+      Set(instance, Input(instance, "Transform"), new GH_Transform(Transform.Translation(5, 0, 0)));
+      var obj = Place(ModelObject, block.OnPingDocument());
+      ComponentDocument.Wire(obj, "Geometry", instance);
+      return Baking(obj);
+    }
+
+    [Fact]
+    public void QueryOfBlockDefinitionsListsABakedBlockWithItsObjects()
+    {
+      var bake = BakedBlockInstance();
+      var query = Place(QueryModelBlockDefinitions, bake.OnPingDocument());
+      bake.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(bake) + Problems(query));
+      var definition = (Grasshopper.Rhinoceros.Model.ModelInstanceDefinition)Values(query, 0).Single();
+      Assert.Equal("Part", definition.Name.ToString());
+      Assert.Single(definition.Objects);
+    }
+
+    [Fact]
+    public void ExplodeObjectGivesTheObjectsOfABakedBlockWhereTheInstancePlacesThem()
+    {
+      var bake = BakedBlockInstance();
+      var explode = Place(ExplodeObject, bake.OnPingDocument());
+      ComponentDocument.Wire(explode, "Object", bake);
+      bake.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(bake) + Problems(explode));
+      var part = (IGH_PreviewData)Values(explode, 0).Single();
+      Assert.Equal(new Point3d(6, 2, 3), part.ClippingBox.Center);
     }
 
     /// <summary>A block definition of the mesh, wired into the export component writing the file.</summary>

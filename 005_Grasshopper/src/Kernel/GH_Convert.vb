@@ -727,6 +727,7 @@ Namespace Grasshopper.Kernel
       If TypeOf data Is Mesh Then Return New GH_Mesh(DirectCast(data, Mesh))
       If TypeOf data Is SubD Then Return New GH_SubD(DirectCast(data, SubD))
       If TypeOf data Is PointCloud Then Return New GH_PointCloud(DirectCast(data, PointCloud))
+      If TypeOf data Is InstanceReferenceGeometry Then Return New GH_InstanceReference(DirectCast(data, InstanceReferenceGeometry))
       Return Nothing
     End Function
 

@@ -58,7 +58,12 @@ namespace Rhino.DocObjects.Tables
       foreach (var t in s_types) { var c = FindId(id, t); if (c != null) return c; }
       return null;
     }
-    public ModelComponent FindId(Guid id, ModelComponentType type) { return All(type).FirstOrDefault(c => c.Id == id); }
+    /// <summary>Model geometry includes the objects inside block definitions, as the host's manifest does.</summary>
+    public ModelComponent FindId(Guid id, ModelComponentType type)
+    {
+      return All(type).FirstOrDefault(c => c.Id == id)
+        ?? (type == ModelComponentType.ModelGeometry ? m_doc.InstanceDefinitions.m_items.SelectMany(d => d.m_objects).FirstOrDefault(c => c.Id == id && !c.IsDeleted) : null);
+    }
     public ModelComponent FindIndex(int index, ModelComponentType type) { return All(type).FirstOrDefault(c => c.Index == index); }
     /// <summary>The live component of the type with the name (and, for layers, the parent).</summary>
     public ModelComponent FindName(string name, ModelComponentType type, Guid parent)
