@@ -42,4 +42,15 @@ Public Class ScriptComponentsTests
     Assert.Empty(component.Params.Output(0).VolatileData.AllData(True))
     Assert.Contains("Input parameter C failed to collect data", code.RuntimeMessages(GH_RuntimeMessageLevel.Warning))
   End Sub
+
+  <Fact>
+  Public Sub PythonComponentMakesHostGeometry()
+    ' The script imports a host API namespace, whose module is among the names the script mentions.
+    Dim component As IGH_Component = TryCast(Grasshopper.Instances.ComponentServer.EmitObject(New Guid("{5A144BC3-1C2C-469e-A3A9-0C3C5B68C2C6}")), IGH_Component)
+    Dim document As New GH_Document() With {.Enabled = True}
+    document.AddObject(component, False)
+    DirectCast(component.Params.Input(0), Parameters.Param_String).PersistentData.Append(New GH_String("import Rhino.Geometry as rg" & vbLf & "i = rg.Point3d(1, 2, 3)"))
+    document.NewSolution(False)
+    Assert.Equal(New Rhino.Geometry.Point3d(1, 2, 3), DirectCast(component.Params.Output(0).VolatileData.AllData(True).Single().ScriptVariable(), Rhino.Geometry.Point3d))
+  End Sub
 End Class

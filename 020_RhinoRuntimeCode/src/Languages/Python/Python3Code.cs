@@ -126,7 +126,9 @@ namespace Rhino.Runtime.Code.Languages.Python
         long number = value.As<long>();
         return number >= int.MinValue && number <= int.MaxValue ? (object)(int)number : number;
       }
-      return value.AsManagedObject(typeof(object));
+      // pythonnet's own objects (a .NET namespace module, a bound method) have no .NET value: they stay Python objects.
+      try { return value.AsManagedObject(typeof(object)); }
+      catch (ArgumentException) { return value; }
     }
 
     protected override Task ExecuteAsync(RunContext context)
