@@ -198,6 +198,25 @@ namespace Tests
     }
 
     [Fact]
+    public void QueriedTextDotsAndHatchesKeepTheirGeometryInTheModelObject()
+    {
+      var doc = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = doc;
+      doc.Objects.AddTextDot("Dot", new Point3d(1, 2, 0), new Rhino.DocObjects.ObjectAttributes { Name = "A" });
+      var square = new PolylineCurve(new[] { new Point3d(0, 0, 0), new Point3d(2, 0, 0), new Point3d(2, 2, 0), new Point3d(0, 2, 0), new Point3d(0, 0, 0) });
+      doc.Objects.AddHatch(Hatch.Create(square, 0, 0, 1, 0.001).Single(), new Rhino.DocObjects.ObjectAttributes { Name = "B" });
+      var query = Place(QueryModelObjects);
+      var obj = Place(ModelObject, query.OnPingDocument());
+      ComponentDocument.Wire(obj, obj.Params.Input[0].Name, query, query.Params.IndexOfOutputParam("Objects"));
+      query.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(query) + Problems(obj));
+      var geometry = obj.Params.Output[1].VolatileData.AllData(true).ToArray();
+      Assert.Equal(2, geometry.Length);
+      Assert.Equal("Dot", geometry.OfType<GH_TextDot>().Single().Value.Text);
+      Assert.Equal(8.0, geometry.OfType<GH_Hatch>().Single().Value.Get3dCurves(true).Single().GetLength(), 9);
+    }
+
+    [Fact]
     public void BakeAddsASolvedCurveToTheModelWithItsAttributes()
     {
       var doc = new Rhino.RhinoDoc();

@@ -728,6 +728,11 @@ Namespace Grasshopper.Kernel
       If TypeOf data Is SubD Then Return New GH_SubD(DirectCast(data, SubD))
       If TypeOf data Is PointCloud Then Return New GH_PointCloud(DirectCast(data, PointCloud))
       If TypeOf data Is InstanceReferenceGeometry Then Return New GH_InstanceReference(DirectCast(data, InstanceReferenceGeometry))
+      If TypeOf data Is TextDot Then Return New GH_TextDot(DirectCast(data, TextDot))
+      If TypeOf data Is Hatch Then Return New GH_Hatch(DirectCast(data, Hatch))
+      If TypeOf data Is Light Then Return New GH_Light(DirectCast(data, Light))
+      Dim annotation As GH_AnnotationBase = Nothing
+      If TypeOf data Is AnnotationBase AndAlso ToGHAnnotationBase(data, GH_Conversion.Primary, annotation) Then Return annotation
       Return Nothing
     End Function
 
