@@ -63,6 +63,12 @@ namespace Tests
           Assert.True(zoom.Enabled);
           zoom.PerformClick();
           Assert.Contains("'_ZoomNaked", s.Text);
+          // Going back to the first choice unchecks the other and shows all edges again.
+          var all = panel.Children.OfType<Eto.Forms.RadioButton>().Single(b => b.Text == "All edges");
+          all.Checked = true;
+          Assert.Equal(0, Rhino.ApplicationSettings.EdgeAnalysisSettings.ShowEdges);
+          Assert.False(panel.Children.OfType<Eto.Forms.RadioButton>().Single(b => b.Text == "Naked edges").Checked);
+          Assert.False(zoom.Enabled);
         }
         finally
         {

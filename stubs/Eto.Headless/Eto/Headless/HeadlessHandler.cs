@@ -104,6 +104,9 @@ namespace Eto.Headless
         return;
       }
       if (had ? Equals(old, value) : value == null) return;
+      // as a native radio button does, one checked unchecks the others of its group first
+      if (name == "Checked" && true.Equals(value) && Get("Group", typeof(List<RadioButton>)) is List<RadioButton> group)
+        foreach (var other in group) if (other != Widget && other.Checked) other.Checked = false;
       // a segmented button tells of a new selection through the callback of its selected indexes
       if (!Raise("On" + name + "Changed", EventArgs.Empty) && name == "SelectedIndex") Raise("OnSelectedIndexesChanged", EventArgs.Empty);
     }
@@ -157,6 +160,14 @@ namespace Eto.Headless
         case "Create":
           if (args.Length >= 2 && args[0] is int && args[1] is int && typeof(Drawing.Image.IHandler).IsAssignableFrom(HandlerType))
             _values["Size"] = new Drawing.Size((int)args[0], (int)args[1]);
+          // a radio button made with a controller joins the controller's group
+          if (args.Length == 1 && args[0] is RadioButton controller)
+          {
+            var leader = (HeadlessHandler)controller.Handler;
+            var group = leader.Get("Group", typeof(List<RadioButton>)) as List<RadioButton> ?? new List<RadioButton> { controller };
+            group.Add((RadioButton)Widget);
+            leader._values["Group"] = _values["Group"] = group;
+          }
           break;
         case "TryGetObject":
           args[2] = null;
