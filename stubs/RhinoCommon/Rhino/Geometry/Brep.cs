@@ -87,7 +87,7 @@ namespace Rhino.Geometry
       {
         var f = m_faces[i];
         // A face that keeps a curved surface is that surface.
-        if (m_face_surfaces.TryGetValue(i, out var surface) && !surface.IsPlanar())
+        if (Faces[i].CurvedSurface is Surface surface)
         {
           surface.ClosestPoint(testPoint, out double u, out double v);
           var p = surface.PointAt(u, v);

@@ -86,8 +86,19 @@ namespace Rhino.Geometry
       return result;
     }
 
-    /// <summary>The curved surface the face keeps (a revolved or NURBS surface's brep); null for a flat face, which is its polygon.</summary>
-    Surface CurvedSurface => m_brep.m_face_surfaces.TryGetValue(m_index, out var s) && !s.IsPlanar() ? s : null;
+    /// <summary>The curved surface the face keeps (a revolved or NURBS surface's brep); null for a flat face, which is its polygon.
+    /// A kept surface is tested for flatness once, not at every evaluation.</summary>
+    internal Surface CurvedSurface
+    {
+      get
+      {
+        if (!m_brep.m_face_surfaces.TryGetValue(m_index, out var s)) return null;
+        if (!ReferenceEquals(s, m_tested)) { m_tested = s; m_curved = !s.IsPlanar(); }
+        return m_curved ? s : null;
+      }
+    }
+    Surface m_tested;
+    bool m_curved;
     public override Interval Domain(int direction)
     {
       if (CurvedSurface is Surface curved) return curved.Domain(direction);
