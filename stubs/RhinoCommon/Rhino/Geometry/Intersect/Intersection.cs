@@ -189,7 +189,6 @@ namespace Rhino.Geometry.Intersect
       intersectionCircle = new Circle(new Plane(center, v), Math.Sqrt(h2));
       return SphereSphereIntersection.Circle;
     }
-    /// <summary>Where the curve crosses the plane: sign changes of the sampled distance, refined by bisection; a stretch lying on the plane is one overlap.</summary>
     /// <summary>Where the curve crosses the brep's planar faces (curve parameters, in order); other faces are not modelled.</summary>
     public static bool CurveBrep(Curve curve, Brep brep, double tolerance, double angleTolerance, out double[] t)
     {
@@ -213,6 +212,7 @@ namespace Rhino.Geometry.Intersect
       t = found.ToArray();
       return true;
     }
+    /// <summary>Where the curve crosses the plane: sign changes of the sampled distance, refined by bisection; a stretch lying on the plane is one overlap.</summary>
     public static CurveIntersections CurvePlane(Curve curve, Plane plane, double tolerance)
     {
       if (curve == null || !plane.IsValid) return null;
