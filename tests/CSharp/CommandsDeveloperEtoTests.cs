@@ -123,6 +123,28 @@ namespace Tests
     }
 
     [Fact]
+    public void FontDialogReportsThePlatformsDefaultFontOrTheOneChosen()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("TestFontDialogAc");
+        Assert.Contains("ok:False, fam:" + Eto.Drawing.FontFamilies.SansFamilyName + ", fac:Regular, sz:", s.Text);
+        Assert.Contains("Command TestFontDialogAc: Success", s.Text);
+
+        EventHandler<ShowingEventArgs> choose = (sender, e) =>
+        {
+          ((FontDialog)e.Widget).Font = new Eto.Drawing.Font(Eto.Drawing.FontFamilies.SerifFamilyName, 14, Eto.Drawing.FontStyle.Bold);
+          e.Result = DialogResult.Ok;
+        };
+        HeadlessPlatform.Showing += choose;
+        try { s.Run("TestFontDialogAc"); }
+        finally { HeadlessPlatform.Showing -= choose; }
+        Assert.Contains("fam:" + Eto.Drawing.FontFamilies.SerifFamilyName + ", face:Bold, sz:14", s.Text);
+        Assert.Contains("ok:True, fam:" + Eto.Drawing.FontFamilies.SerifFamilyName + ", fac:Bold, sz:14", s.Text);
+      }
+    }
+
+    [Fact]
     public void NumericUpDownWithTextReportsAValueChangedInItsBox()
     {
       using (var s = new CommandsTests.Session())

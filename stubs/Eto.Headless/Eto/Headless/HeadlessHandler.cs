@@ -158,6 +158,10 @@ namespace Eto.Headless
           if (args.Length == 1 && args[0] is Action) { ((Action)args[0])(); return null; }
           break;
         case "Create":
+          // a font family knows its name, and a font its family, typeface, style and size
+          if (HandlerType == typeof(Drawing.FontFamily.IHandler) && args.Length == 1 && args[0] is string familyName)
+            _values["Name"] = familyName;
+          if (HandlerType == typeof(Drawing.Font.IHandler)) CreateFont(args);
           if (args.Length >= 2 && args[0] is int && args[1] is int && typeof(Drawing.Image.IHandler).IsAssignableFrom(HandlerType))
             _values["Size"] = new Drawing.Size((int)args[0], (int)args[1]);
           // a radio button made with a controller joins the controller's group
@@ -203,6 +207,29 @@ namespace Eto.Headless
           break;
       }
       return DefaultOf(method.ReturnType);
+    }
+
+    /// <summary>Keeps what a font is made of; a system font is the platform's default sans-serif one.</summary>
+    void CreateFont(object[] args)
+    {
+      var typeface = args[0] as Drawing.FontTypeface;
+      var family = args[0] as Drawing.FontFamily ?? typeface?.Family ?? new Drawing.FontFamily(Drawing.FontFamilies.SansFamilyName);
+      var style = args.Length == 4 ? (Drawing.FontStyle)args[2] : typeface?.FontStyle
+        ?? (Drawing.SystemFont.Bold.Equals(args[0]) ? Drawing.FontStyle.Bold : Drawing.FontStyle.None);
+      if (typeface == null)
+      {
+        var face = (HeadlessHandler)Platform.Instance.Create<Drawing.FontTypeface.IHandler>();
+        face._values["Family"] = family;
+        face._values["FontStyle"] = style;
+        face._values["Name"] = style == Drawing.FontStyle.None ? "Regular" : style.ToString().Replace(",", "");
+        typeface = new Drawing.FontTypeface(family, (Drawing.FontTypeface.IHandler)face);
+      }
+      _values["Family"] = family;
+      _values["FamilyName"] = family.Name;
+      _values["Typeface"] = typeface;
+      _values["FontStyle"] = style;
+      _values["FontDecoration"] = args[args.Length - 1];
+      _values["Size"] = args[1] as float? ?? System.Drawing.SystemFonts.DefaultFont.SizeInPoints;
     }
 
     void Open(bool modal)
