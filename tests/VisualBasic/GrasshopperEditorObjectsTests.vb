@@ -290,6 +290,91 @@ Public Class GrasshopperEditorObjectsTests
 
     Assert.Equal(output(swatch), output(Reopened(doc).Objects.OfType(Of GH_ColourSwatch)().Single()))
   End Sub
+  ''' <summary>Right-clicks the object on the canvas, as the user does, and gives the menu that opens.</summary>
+  Private Shared Function RightClickMenu(ByVal attributes As IGH_Attributes) As ContextMenuStrip
+    attributes.GetTopLevel.ExpireLayout()
+    attributes.GetTopLevel.PerformLayout()
+    Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+    Dim at As PointF = M.Canvas.Viewport.ProjectPoint(J.Centre(attributes.Bounds))
+    Dim right As New MouseEventArgs(MouseButtons.Right, 1, CInt(at.X), CInt(at.Y), 0)
+    GetType(Control).GetMethod("OnMouseDown", flags).Invoke(M.Canvas, {right})
+    GetType(Control).GetMethod("OnMouseUp", flags).Invoke(M.Canvas, {right})
+    Application.DoEvents()
+    Dim strips As Collections.IEnumerable = DirectCast(GetType(ToolStripManager).GetField("toolstrips", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing), Collections.IEnumerable)
+    Return strips.Cast(Of WeakReference)().Select(Function(w) w.Target).OfType(Of ContextMenuStrip)().Last(Function(c) c.Visible)
+  End Function
+  <Fact>
+  Public Sub ParameterMenusOfferTheValueListAndTheColourSwatchAndATimesMenuOpens()
+    M.Click(M.Editor(), "mnuNewDocument")
+    Dim doc As GH_Document = M.Canvas.Document
+    M.Canvas.Viewport.Zoom = 1
+    M.Canvas.Viewport.MidPoint = New PointF(M.Canvas.Width / 2.0F, M.Canvas.Height / 2.0F)
+    ' Offset Curve's Corners input has named values: its menu places a Value List of them, wired to it.
+    Dim offset As IGH_Component = DirectCast(Grasshopper.Instances.ComponentServer.EmitObject(New Guid("{1A38D325-98DE-455c-93F1-BCA431BC1243}")), IGH_Component)
+    offset.Attributes.Pivot = New PointF(300, 130)
+    doc.AddObject(offset, False)
+    Dim corners As IGH_Param = offset.Params.Input(3)
+    Dim menu As ContextMenuStrip = RightClickMenu(corners.Attributes)
+    Try
+      menu.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = "Value List").PerformClick()
+    Finally
+      menu.Close()
+    End Try
+    Dim list As GH_ValueList = Assert.IsType(Of GH_ValueList)(corners.Sources.Single())
+    Assert.Equal({"None", "Sharp", "Round", "Smooth", "Chamfer"}, list.ListItems.Select(Function(i) i.Name).ToArray())
+
+    ' A colour's menu offers the Colour Swatch; a time's menu opens.
+    Dim colour As New Param_Colour()
+    Dim time As New Param_Time()
+    For Each param As IGH_Param In {colour, time}
+      param.CreateAttributes()
+      param.Attributes.Pivot = New PointF(150, If(param Is colour, 250, 320))
+      doc.AddObject(param, False)
+    Next
+    menu = RightClickMenu(colour.Attributes)
+    Try
+      Assert.Contains(menu.Items.OfType(Of ToolStripMenuItem)(), Function(i) i.Text = "Colour Swatch")
+    Finally
+      menu.Close()
+    End Try
+    menu = RightClickMenu(time.Attributes)
+    Try
+      Assert.Contains(menu.Items.OfType(Of ToolStripMenuItem)(), Function(i) i.Text = "Graft")
+    Finally
+      menu.Close()
+    End Try
+  End Sub
+  <Fact>
+  Public Sub AReadFilePlacedWithTheSolverOffIsSavedAndItsParserOpens()
+    Dim ed As GH_DocumentEditor = M.Editor()
+    M.Click(ed, "mnuNewDocument")
+    Dim doc As GH_Document = M.Canvas.Document
+    M.Canvas.Viewport.Zoom = 1
+    M.Canvas.Viewport.MidPoint = New PointF(M.Canvas.Width / 2.0F, M.Canvas.Height / 2.0F)
+    M.Click(ed, "mnuDisableSolver")
+    Try
+      Dim read As IGH_DocumentObject = Grasshopper.Instances.ComponentServer.EmitObject(New Guid("{6587FCBF-E3CF-480a-B2F5-641794474194}"))
+      read.Attributes.Pivot = New PointF(200, 150)
+      doc.AddObject(read, False)
+      Assert.Single(Reopened(doc).Objects.OfType(Of Grasshopper.Kernel.Components.GH_ReadFileComponent)())
+
+      Dim menu As ContextMenuStrip = RightClickMenu(read.Attributes)
+      Try
+        menu.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = "Parser…").PerformClick()
+      Finally
+        menu.Close()
+      End Try
+      Dim editor As Grasshopper.GUI.Script.GH_ScriptEditor = Application.OpenForms.OfType(Of Grasshopper.GUI.Script.GH_ScriptEditor)().Last()
+      Try
+        Assert.Contains("action = GH_LineParserAction.Include", String.Join(vbLf, editor.GetSourceCodeAsync().Result.SelectMany(Function(b) b.Lines)))
+      Finally
+        editor.Close()
+      End Try
+    Finally
+      M.Click(ed, "mnuDisableSolver")
+      GH_Document.EnableSolutions = True
+    End Try
+  End Sub
   <Fact>
   Public Sub GraftInTheMenuOfAParameterGivesEachOfItsItemsABranch()
     Dim p As IGH_Param() = M.NewChain(M.Editor())

@@ -219,7 +219,7 @@ Namespace Grasshopper.Kernel.Components
         Me._ParserCode = value
       End Set
     End Property
-    Private _ParserCode As GH_ParserCode
+    Private _ParserCode As GH_ParserCode = GH_ParserCode.CreateDefaultCode()
 
     Public Property Parser() As GH_LineParser
       Get

@@ -123,14 +123,19 @@ Namespace Grasshopper.Kernel.Parameters
     Protected Friend Overrides Sub Menu_AppendConnectSources(menu As ToolStripDropDown)
       MyBase.Menu_AppendConnectSources(menu)
 
+      ' Only objects the component server holds are offered.
       Dim stopWatchProxy As IGH_ObjectProxy = Instances.ComponentServer.EmitObjectProxy(New Guid("{AB898D46-B8B3-4ED5-B28F-4F8047920262}"))
-      ' The proxy goes in Tag so the click handler knows which object to create.
-      Dim stopWatchMenuItem = GH_DocumentObject.Menu_AppendItem(menu, stopWatchProxy.Desc.Name, AddressOf Menu_AppendConnectSource, stopWatchProxy.Icon)
-      stopWatchMenuItem.Tag = stopWatchProxy
+      If stopWatchProxy IsNot Nothing Then
+        ' The proxy goes in Tag so the click handler knows which object to create.
+        Dim stopWatchMenuItem = GH_DocumentObject.Menu_AppendItem(menu, stopWatchProxy.Desc.Name, AddressOf Menu_AppendConnectSource, stopWatchProxy.Icon)
+        stopWatchMenuItem.Tag = stopWatchProxy
+      End If
 
       Dim delayProxy As IGH_ObjectProxy = Instances.ComponentServer.EmitObjectProxy(New Guid("{F8A94819-1E2B-4D67-9100-9E983AC493CC}"))
-      Dim delayMenuItem = GH_DocumentObject.Menu_AppendItem(menu, delayProxy.Desc.Name, AddressOf Menu_AppendConnectSource, delayProxy.Icon)
-      delayMenuItem.Tag = delayProxy
+      If delayProxy IsNot Nothing Then
+        Dim delayMenuItem = GH_DocumentObject.Menu_AppendItem(menu, delayProxy.Desc.Name, AddressOf Menu_AppendConnectSource, delayProxy.Icon)
+        delayMenuItem.Tag = delayProxy
+      End If
     End Sub
 
     ''' <summary>

@@ -104,7 +104,7 @@ Namespace Grasshopper.Kernel.Special
 
     Public Overrides ReadOnly Property ComponentGuid As Guid
       Get
-        Return New Guid("{AAAE5919-0362-4138-B9F2-BAA91B43827F}")
+        Return New Guid("{9C53BAC0-BA66-40bd-8154-CE9829B9DB1A}")
       End Get
     End Property
     Public Overrides ReadOnly Property Exposure As GH_Exposure

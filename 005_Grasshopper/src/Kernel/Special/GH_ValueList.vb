@@ -157,7 +157,7 @@ Namespace Grasshopper.Kernel.Special
 #Region "properties"
     Public Overrides ReadOnly Property ComponentGuid As Guid
       Get
-        Return New Guid("{C18F23D8-98C6-4C9C-AA04-7D8B04C04792}")
+        Return New Guid("{00027467-0D24-4fa7-B178-8DC0AC5F42EC}")
       End Get
     End Property
     Public Overrides ReadOnly Property Exposure As GH_Exposure
