@@ -376,6 +376,30 @@ Public Class GrasshopperEditorObjectsTests
     End Try
   End Sub
   <Fact>
+  Public Sub AGraphMapperAndACherryPickerKeepTheirSizeOnTheCanvasAndWhenReopened()
+    M.Click(M.Editor(), "mnuNewDocument")
+    Dim doc As GH_Document = M.Canvas.Document
+    ' Graph Mapper, then Cherry Picker, as the toolbar places them.
+    Dim ids As String() = {"{BC984576-7AA6-491f-A91D-E444C33675A7}", "{0AB6ACBF-40A6-40e1-A14E-CF0C06268E68}"}
+    For i As Integer = 0 To 1
+      Dim obj As IGH_DocumentObject = Grasshopper.Instances.ComponentServer.EmitObject(New Guid(ids(i)))
+      obj.Attributes.Pivot = New PointF(100 + 250 * i, 100)
+      doc.AddObject(obj, False)
+    Next
+    ' Laid out again and again (as each redraw after a change does), each keeps its box.
+    Dim sizes As Func(Of GH_Document, String) =
+      Function(d)
+        For Each obj As IGH_DocumentObject In d.Objects
+          obj.Attributes.ExpireLayout()
+          obj.Attributes.PerformLayout()
+        Next
+        Return String.Join(";", d.Objects.Select(Function(o) o.Attributes.Bounds.Size.ToString()))
+      End Function
+    Assert.Equal("{Width=150, Height=150};{Width=175, Height=70}", sizes(doc))
+    Assert.Equal("{Width=150, Height=150};{Width=175, Height=70}", sizes(doc))
+    Assert.Equal("{Width=150, Height=150};{Width=175, Height=70}", sizes(Reopened(doc)))
+  End Sub
+  <Fact>
   Public Sub GraftInTheMenuOfAParameterGivesEachOfItsItemsABranch()
     Dim p As IGH_Param() = M.NewChain(M.Editor())
     M.Canvas.Document.Enabled = True

@@ -14,6 +14,7 @@ Namespace Grasshopper.Kernel.Attributes
     Private m_parent As IGH_Attributes
     Protected m_pivot As PointF
     Protected m_bounds As RectangleF
+    Private m_contentBox As RectangleF
     Protected m_selected As Boolean
     Private m_layoutExpired As Boolean = True
 
@@ -120,10 +121,10 @@ Namespace Grasshopper.Kernel.Attributes
 
     Public Overridable Property ContentBox As RectangleF Implements IGH_Attributes.ContentBox
       Get
-        Return Bounds
+        Return m_contentBox
       End Get
       Set(ByVal value As RectangleF)
-        Bounds = value
+        m_contentBox = value
       End Set
     End Property
 

@@ -18,6 +18,7 @@ Namespace Grasshopper.Kernel.Attributes
 
     Protected Sub New(ByVal owner As T)
       MyBase.New(owner)
+      Bounds = New RectangleF(PointF.Empty, MinimumSize)
     End Sub
 
     Protected Overridable ReadOnly Property MinimumSize As Size
