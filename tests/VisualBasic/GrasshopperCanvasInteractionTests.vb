@@ -231,4 +231,50 @@ Public Class GrasshopperCanvasInteractionTests
     Assert.NotEqual(before, colour())
   End Sub
 
+  <Fact>
+  Public Sub HoverOverAValueListAndACherryPickerJustPlacedWithTheSolverLockedShowsTheirTooltips()
+    Dim ed As GH_DocumentEditor = GrasshopperEditorMenuTests.Editor()
+    GrasshopperEditorMenuTests.Click(ed, "mnuNewDocument")
+    Dim canvas As GH_Canvas = GrasshopperEditorMenuTests.Canvas
+    Dim tooltip As GH_TooltipComponent = DirectCast(GetType(GH_Canvas).GetProperty("m_Tooltip", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(canvas), GH_TooltipComponent)
+    Dim title As String = Nothing
+    Dim shown As GH_TooltipComponent.PopulateTooltipEventHandler = Sub(s, e) title = e.Title
+    ' An error window is closed and counted.
+    Dim errors As Integer = 0
+    Dim closer As New Timer With {.Interval = 50}
+    AddHandler closer.Tick,
+      Sub()
+        For Each box As GH_ASSERT_DIALOG In Application.OpenForms.OfType(Of GH_ASSERT_DIALOG)().Where(Function(f) f.Visible).ToArray()
+          errors += 1
+          box.Close()
+        Next
+      End Sub
+    GH_Document.EnableSolutions = False
+    AddHandler tooltip.PopulateTooltip, shown
+    closer.Start()
+    Try
+      For Each obj As IGH_DocumentObject In New IGH_DocumentObject() {New GH_ValueList(), New GH_ItemPicker()}
+        Assert.True(canvas.InstantiateNewObject(obj, New PointF(300, 250), True))
+        obj.Attributes.PerformLayout()
+        Dim b As RectangleF = obj.Attributes.Bounds
+        Dim at As System.Drawing.Point = System.Drawing.Point.Round(canvas.Viewport.ProjectPoint(New PointF(b.X + b.Width / 2, b.Y + b.Height / 2)))
+        ' The mouse rests over the object past the tooltip delay.
+        title = Nothing
+        Cursor.Position = canvas.PointToScreen(at)
+        GetType(Control).GetMethod("OnMouseMove", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(canvas, {New MouseEventArgs(MouseButtons.None, 0, at.X, at.Y, 0)})
+        Dim until As Date = Date.Now.AddSeconds(5)
+        While title Is Nothing AndAlso Date.Now < until
+          Application.DoEvents()
+          Threading.Thread.Sleep(20)
+        End While
+        Assert.StartsWith(obj.NickName, title)
+      Next
+      Assert.Equal(0, errors)
+    Finally
+      closer.Dispose()
+      RemoveHandler tooltip.PopulateTooltip, shown
+      GH_Document.EnableSolutions = True
+    End Try
+  End Sub
+
 End Class

@@ -594,10 +594,11 @@ Namespace Grasshopper.Kernel
             End Get
         End Property
         ''' <summary>
-        ''' Returns Nothing when T is abstract or has no default constructor. In that case the Catch
-        ''' block reports it and the function falls through to its default return.
+        ''' Returns Nothing when T is abstract (an interface or base type, such as a value list's) or has
+        ''' no default constructor. The latter the Catch block reports before its default return.
         ''' </summary>
         Protected Overridable Function InstantiateT() As T
+            If GetType(T).IsAbstract Then Return Nothing
             Try
                 Dim dump As Object = Activator.CreateInstance(GetType(T))
                 If dump Is Nothing Then

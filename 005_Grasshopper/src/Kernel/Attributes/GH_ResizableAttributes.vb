@@ -16,8 +16,10 @@ Namespace Grasshopper.Kernel.Attributes
     Private m_dragStart As PointF
     Private m_dragBounds As RectangleF
 
+    ''' <summary>The box starts at the smallest allowed size.</summary>
     Protected Sub New(ByVal owner As T)
       MyBase.New(owner)
+      Bounds = New RectangleF(PointF.Empty, MinimumSize)
     End Sub
 
     Protected Overridable ReadOnly Property MinimumSize As Size
