@@ -236,6 +236,8 @@ Public Class GrasshopperCanvasInteractionTests
     Dim ed As GH_DocumentEditor = GrasshopperEditorMenuTests.Editor()
     GrasshopperEditorMenuTests.Click(ed, "mnuNewDocument")
     Dim canvas As GH_Canvas = GrasshopperEditorMenuTests.Canvas
+    canvas.Viewport.Zoom = 1
+    canvas.Viewport.MidPoint = New PointF(canvas.Width / 2.0F, canvas.Height / 2.0F)
     Dim tooltip As GH_TooltipComponent = DirectCast(GetType(GH_Canvas).GetProperty("m_Tooltip", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(canvas), GH_TooltipComponent)
     Dim title As String = Nothing
     Dim shown As GH_TooltipComponent.PopulateTooltipEventHandler = Sub(s, e) title = e.Title
@@ -254,7 +256,8 @@ Public Class GrasshopperCanvasInteractionTests
     closer.Start()
     Try
       For Each obj As IGH_DocumentObject In New IGH_DocumentObject() {New GH_ValueList(), New GH_ItemPicker()}
-        Assert.True(canvas.InstantiateNewObject(obj, New PointF(300, 250), True))
+        ' Each at a point of its own: a tooltip waits for the cursor to move.
+        Assert.True(canvas.InstantiateNewObject(obj, New PointF(300, If(TypeOf obj Is GH_ValueList, 250, 400)), True))
         obj.Attributes.PerformLayout()
         Dim b As RectangleF = obj.Attributes.Bounds
         Dim at As System.Drawing.Point = System.Drawing.Point.Round(canvas.Viewport.ProjectPoint(New PointF(b.X + b.Width / 2, b.Y + b.Height / 2)))
