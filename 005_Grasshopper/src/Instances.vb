@@ -244,7 +244,7 @@ Namespace Grasshopper
     ''' <summary>Rebuilds the canvas content and redraws it.</summary>
     Public Shared Sub RegenCanvas()
       Dim canvas As GH_Canvas = ActiveCanvas
-      If canvas IsNot Nothing Then canvas.ScheduleRegen(0)
+      If canvas IsNot Nothing Then canvas.Regen()
     End Sub
 
     Public Shared Sub RegenAll()

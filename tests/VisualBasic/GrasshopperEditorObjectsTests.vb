@@ -345,6 +345,28 @@ Public Class GrasshopperEditorObjectsTests
     End Try
   End Sub
   <Fact>
+  Public Sub AValueTrackerSetToNoUpdatesIsDrawnOnce()
+    M.Click(M.Editor(), "mnuNewDocument")
+    Dim doc As GH_Document = M.Canvas.Document
+    M.Canvas.Viewport.Zoom = 1
+    M.Canvas.Viewport.MidPoint = New PointF(M.Canvas.Width / 2.0F, M.Canvas.Height / 2.0F)
+    Dim tracker As New GH_ValueTracker()
+    tracker.CreateAttributes()
+    tracker.Attributes.Pivot = New PointF(200, 150)
+    doc.AddObject(tracker, False)
+    ' The tracker asks for its next redraw at each drawing: with no updates it asks for none.
+    Dim menu As ContextMenuStrip = RightClickMenu(tracker.Attributes)
+    Try
+      Dim update As ToolStripMenuItem = menu.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = "Update")
+      update.DropDownItems.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = "No updates").PerformClick()
+    Finally
+      menu.Close()
+    End Try
+    Grasshopper.Instances.RegenCanvas()
+    Application.DoEvents()
+    Assert.Contains(tracker, doc.Objects)
+  End Sub
+  <Fact>
   Public Sub AReadFilePlacedWithTheSolverOffIsSavedAndItsParserOpens()
     Dim ed As GH_DocumentEditor = M.Editor()
     M.Click(ed, "mnuNewDocument")

@@ -108,12 +108,9 @@ Namespace Grasshopper.GUI.Canvas
 
 
 
-    ''' <summary>Redraws the canvas after the given delay in milliseconds (at once for 0 or less).</summary>
+    ''' <summary>Redraws the canvas after the given delay in milliseconds (none for 0 or less).</summary>
     Public Sub ScheduleRegen(ByVal delay As Integer)
-      If delay <= 0 Then
-        Regen()
-        Return
-      End If
+      If delay <= 0 Then Return
       If m_regenTimer Is Nothing Then
         m_regenTimer = New Timer()
         AddHandler m_regenTimer.Tick, Sub(sender As Object, e As EventArgs)
