@@ -266,14 +266,7 @@ Public Class GrasshopperEditorObjectsTests
 
     ' A right click on the swatch opens its menu on the canvas.
     Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
-    Dim at As PointF = M.Canvas.Viewport.ProjectPoint(J.Centre(swatch.Attributes.Bounds))
-    Dim right As New MouseEventArgs(MouseButtons.Right, 1, CInt(at.X), CInt(at.Y), 0)
-    GetType(Control).GetMethod("OnMouseDown", flags).Invoke(M.Canvas, {right})
-    GetType(Control).GetMethod("OnMouseUp", flags).Invoke(M.Canvas, {right})
-    Application.DoEvents()
-    ' Mono keeps every tool strip in a list of its tool strip manager, the newest last.
-    Dim strips As Collections.IEnumerable = DirectCast(GetType(ToolStripManager).GetField("toolstrips", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing), Collections.IEnumerable)
-    Dim menu As ContextMenuStrip = strips.Cast(Of WeakReference)().Select(Function(w) w.Target).OfType(Of ContextMenuStrip)().Last(Function(c) c.Visible)
+    Dim menu As ContextMenuStrip = RightClickMenu(swatch.Attributes)
     Try
       ' In the menu's picker, the saturation slider dragged all the way right turns white to red.
       Dim picker As GH_ColourPicker = menu.Items.OfType(Of ToolStripControlHost)().Select(Function(h) h.Control).OfType(Of GH_ColourPicker)().Single()
@@ -300,6 +293,7 @@ Public Class GrasshopperEditorObjectsTests
     GetType(Control).GetMethod("OnMouseDown", flags).Invoke(M.Canvas, {right})
     GetType(Control).GetMethod("OnMouseUp", flags).Invoke(M.Canvas, {right})
     Application.DoEvents()
+    ' Mono keeps every tool strip in a list of its tool strip manager, the newest last.
     Dim strips As Collections.IEnumerable = DirectCast(GetType(ToolStripManager).GetField("toolstrips", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing), Collections.IEnumerable)
     Return strips.Cast(Of WeakReference)().Select(Function(w) w.Target).OfType(Of ContextMenuStrip)().Last(Function(c) c.Visible)
   End Function
@@ -427,16 +421,7 @@ Public Class GrasshopperEditorObjectsTests
     M.Canvas.Document.Enabled = True
     Assert.Equal("{0}", p(1).VolatileData.Paths.Single().ToString())
     ' A right click on the middle number opens its menu on the canvas; its Graft item is clicked.
-    p(1).Attributes.ExpireLayout()
-    p(1).Attributes.PerformLayout()
-    Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
-    Dim at As PointF = M.Canvas.Viewport.ProjectPoint(J.Centre(p(1).Attributes.Bounds))
-    Dim right As New MouseEventArgs(MouseButtons.Right, 1, CInt(at.X), CInt(at.Y), 0)
-    GetType(Control).GetMethod("OnMouseDown", flags).Invoke(M.Canvas, {right})
-    GetType(Control).GetMethod("OnMouseUp", flags).Invoke(M.Canvas, {right})
-    Application.DoEvents()
-    Dim strips As Collections.IEnumerable = DirectCast(GetType(ToolStripManager).GetField("toolstrips", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing), Collections.IEnumerable)
-    Dim menu As ContextMenuStrip = strips.Cast(Of WeakReference)().Select(Function(w) w.Target).OfType(Of ContextMenuStrip)().Last(Function(c) c.Visible)
+    Dim menu As ContextMenuStrip = RightClickMenu(p(1).Attributes)
     Try
       menu.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = "Graft").PerformClick()
     Finally
@@ -449,17 +434,8 @@ Public Class GrasshopperEditorObjectsTests
   <Fact>
   Public Sub NumberSliderInTheMenuOfANumberPlacesTheSliderLeftOfItAndFeedsIt()
     Dim p As IGH_Param() = M.NewChain(M.Editor())
-    p(0).Attributes.ExpireLayout()
-    p(0).Attributes.PerformLayout()
     ' A right click on the first number opens its menu on the canvas; its Number Slider item is clicked.
-    Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
-    Dim at As PointF = M.Canvas.Viewport.ProjectPoint(J.Centre(p(0).Attributes.Bounds))
-    Dim right As New MouseEventArgs(MouseButtons.Right, 1, CInt(at.X), CInt(at.Y), 0)
-    GetType(Control).GetMethod("OnMouseDown", flags).Invoke(M.Canvas, {right})
-    GetType(Control).GetMethod("OnMouseUp", flags).Invoke(M.Canvas, {right})
-    Application.DoEvents()
-    Dim strips As Collections.IEnumerable = DirectCast(GetType(ToolStripManager).GetField("toolstrips", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing), Collections.IEnumerable)
-    Dim menu As ContextMenuStrip = strips.Cast(Of WeakReference)().Select(Function(w) w.Target).OfType(Of ContextMenuStrip)().Last(Function(c) c.Visible)
+    Dim menu As ContextMenuStrip = RightClickMenu(p(0).Attributes)
     Try
       menu.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = "Number Slider").PerformClick()
     Finally
@@ -512,16 +488,7 @@ Public Class GrasshopperEditorObjectsTests
         Dim list As GH_MultilineStringEditor = M.ControlOf(Of GH_MultilineStringEditor)(dlg, Function(c) True)
         answer(dlg, M.ControlOf(Of TextBox)(list, Function(c) True), M.ControlOf(Of GH_DoubleBufferedPanel)(list, Function(c) True))
       End Sub)
-    param.Attributes.ExpireLayout()
-    param.Attributes.PerformLayout()
-    Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
-    Dim at As PointF = M.Canvas.Viewport.ProjectPoint(J.Centre(param.Attributes.Bounds))
-    Dim right As New MouseEventArgs(MouseButtons.Right, 1, CInt(at.X), CInt(at.Y), 0)
-    GetType(Control).GetMethod("OnMouseDown", flags).Invoke(M.Canvas, {right})
-    GetType(Control).GetMethod("OnMouseUp", flags).Invoke(M.Canvas, {right})
-    Application.DoEvents()
-    Dim strips As Collections.IEnumerable = DirectCast(GetType(ToolStripManager).GetField("toolstrips", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing), Collections.IEnumerable)
-    Dim menu As ContextMenuStrip = strips.Cast(Of WeakReference)().Select(Function(w) w.Target).OfType(Of ContextMenuStrip)().Last(Function(c) c.Visible)
+    Dim menu As ContextMenuStrip = RightClickMenu(param.Attributes)
     Try
       menu.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = "Manage " & param.TypeName & " collection").PerformClick()
     Finally
