@@ -610,7 +610,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
             else if (obj.ObjectType == ObjectType.Brep)
             {
                 var meshes = obj.GetMeshes(MeshType.Any);
-                if (meshes == null)
+                if (meshes == null || meshes.Length == 0)
                 {
                     // The meshes are only built when none are cached. QualityRenderMesh is used
                     // here rather than Minimal because this geometry drives orientation, not just
@@ -619,7 +619,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 }
 
                 meshes = obj.GetMeshes(MeshType.Render);
-                if (meshes != null)
+                if (meshes != null && meshes.Length > 0)
                 {
                     Mesh mesh = new Mesh();
                     foreach (var m in meshes)
@@ -797,9 +797,19 @@ namespace Commands.Commands.ArrayCurveAdvanced
             bool reversed = StartLocation > EndLocation;
             double yawForWidth = UseRotationSpacing ? RotationDegrees : 0.0;
             // The key covers every input the frame depends on. An input left out of it would
-            // return a stale cached frame when that input changes. The transform is compared only
-            // through its hash.
-            var key = new GripContextKey(xform.GetHashCode(), YStartSize, yawForWidth,
+            // return a stale cached frame when that input changes. The transform, pitch, roll, Z
+            // extent, alignment modes and pivot are compared only through a combined hash.
+            int inputsHash = xform.GetHashCode();
+            unchecked
+            {
+                inputsHash = inputsHash * 31 + PitchDegrees.GetHashCode();
+                inputsHash = inputsHash * 31 + RollDegrees.GetHashCode();
+                inputsHash = inputsHash * 31 + m_box_z.GetHashCode();
+                inputsHash = inputsHash * 31 + m_parameters.VerticalAlignment.GetHashCode();
+                inputsHash = inputsHash * 31 + m_parameters.HorizontalAlignment.GetHashCode();
+                inputsHash = inputsHash * 31 + ObjectPivot.GetHashCode();
+            }
+            var key = new GripContextKey(inputsHash, YStartSize, yawForWidth,
                 UseRotationSpacing, reversed, CurveId, m_box_x, m_box_y);
 
             if (m_gc_valid && m_gc_key.Equals(key))
