@@ -40,10 +40,10 @@ namespace Commands.Commands.ArrayCurveAdvanced
             bool dY = nzY && Math.Abs(sizeY - a.raw_y) <= a.tol;
             bool dZ = nzZ && Math.Abs(sizeZ - a.raw_z) <= a.tol;
             double scale;
-            // If any usable axis is already within tolerance of its raw extent, the scale snaps
-            // back to exactly 1. Example: sizes (10.0, 7, 3) with raw (10, 5, 2) and tol 0.01 give
+            // If every usable axis is already within tolerance of its raw extent, the scale snaps
+            // back to exactly 1. Example: sizes (10.001, 5, 2) with raw (10, 5, 2) and tol 0.01 give
             // scale 1 and the result (10, 5, 2).
-            if (dX || dY || dZ) scale = 1.0;
+            if ((!nzX || dX) && (!nzY || dY) && (!nzZ || dZ)) scale = 1.0;
             else
             {
                 double errX = nzX ? Math.Abs(sizeX - a.raw_x) : double.NegativeInfinity;
@@ -57,8 +57,8 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 // (20, 10, 4).
                 if (errX >= errY && errX >= errZ && nzX) { cur = sizeX; raw = a.raw_x; }
                 else if (errZ >= errX && errZ >= errY && nzZ) { cur = sizeZ; raw = a.raw_z; }
-                // Guards against dividing by a raw extent at or below the tolerance. That can
-                // happen when only the Y fallback applies and no axis is usable.
+                // Guards against dividing by a raw extent at or below the tolerance. That would
+                // happen if only the Y fallback applied and no axis were usable.
                 scale = raw > a.tol ? cur / raw : 1.0;
             }
             sizeX = zeroX ? 0.0 : a.raw_x * scale;
