@@ -669,6 +669,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
                 // The cached percent only decides whether the value changed; the value actually
                 // used is read back from StartLocation.
+                m_start_percent = this.StartPercent;
                 if (this.SetProperty(value, ref m_start_percent, nameof(StartPercent)))
                 {
                     if (this.UseSpanPercent)
@@ -729,6 +730,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 if (this.TargetCurve == null)
                     return;
 
+                m_end_percent = this.EndPercent;
                 if (this.SetProperty(value, ref m_end_percent, nameof(EndPercent)))
                 {
                     if (this.UseSpanPercent)
