@@ -151,7 +151,7 @@ namespace Commands.Commands.Audit3dmFile
       }
 
       // Confirm current unsaved changes have not occurred when auditing current document.
-      if (AuditThisDocument && doc.Modified)
+      if ((AuditThisDocument || pathToFile == doc.Path) && doc.Modified)
       {
         RhinoApp.WriteLine(Localization.LocalizeString("File has unsaved changes. Please save this file before running an audit.", 3617));
         return Result.Nothing;
