@@ -372,8 +372,8 @@ namespace Commands.Commands.Audit3dmFile
 
         /// <summary>
         /// Cancel any in-flight background fill and reset the auditor. If the
-        /// fill is still running, the reset happens on the thread pool once
-        /// it has finished; otherwise it happens immediately.
+        /// fill is still running, this waits for it to finish and then resets
+        /// on the calling thread; otherwise it happens immediately.
         /// </summary>
         public void ReleaseFileAndReset()
         {
@@ -392,8 +392,9 @@ namespace Commands.Commands.Audit3dmFile
                 return;
             }
 
-            // Reset the auditor after the worker exits, on the thread pool.
-            task.ContinueWith(_ => m_auditor.Reset(), TaskScheduler.Default);
+            // Reset the auditor after the worker exits, on the calling thread.
+            try { task.Wait(); } catch (AggregateException) { /* cancelled or faulted */ }
+            m_auditor.Reset();
         }
     }
 }
