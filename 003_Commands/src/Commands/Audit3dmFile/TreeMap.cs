@@ -142,10 +142,10 @@ namespace Commands.Commands.Audit3dmFile
           }
         };
 
+        LogEvents(TreeMapDrawable);
       }
 
       DisplayTreeMap(TreeMapDrawable);
-      LogEvents(TreeMapDrawable);
 
       // Layout
 
@@ -271,7 +271,7 @@ namespace Commands.Commands.Audit3dmFile
       if (sliceRectangle.Slice == null || sliceRectangle.Slice.SubSlices == null || !sliceRectangle.Slice.SubSlices.Any())
       {
         // no subslices, just return the whole area
-        if (sliceRectangle.Slice.Elements.Count() == 1)
+        if (sliceRectangle.Slice != null && sliceRectangle.Slice.Elements.Count() == 1)
         {
           var element = sliceRectangle.Slice.Elements.First();
           sliceRectangle.Id = element.Id;
@@ -425,7 +425,7 @@ namespace Commands.Commands.Audit3dmFile
         {
           resultElements.Add(element);
           // calculate how much space we have taken up
-          elementsSize += ((double)element.SerializedSizeEstimate / (double)elementsTotalSize);
+          elementsSize += elementsTotalSize > 0 ? ((double)element.SerializedSizeEstimate / (double)elementsTotalSize) : 1.0 / elements.Count();
         }
       }
 

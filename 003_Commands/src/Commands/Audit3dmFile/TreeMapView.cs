@@ -444,9 +444,9 @@ namespace Commands.Commands.Audit3dmFile
             }
           }
         };
-      }
 
-      LogEvents(TreeMapDrawable);
+        LogEvents(TreeMapDrawable);
+      }
 
       DynamicLayout treeMapLayout = new DynamicLayout
       {
@@ -1279,7 +1279,7 @@ namespace Commands.Commands.Audit3dmFile
       {
         // A slice without sub-slices becomes a rectangle only when it holds exactly one element.
         // Groups of two or more with no sub-slices produce no rectangle.
-        if(sliceRectangle.Slice.Elements.Count() == 1)
+        if(sliceRectangle.Slice != null && sliceRectangle.Slice.Elements.Count() == 1)
         {
           Element<T> element = sliceRectangle.Slice.Elements.First();
           sliceRectangle.Id = element.Id;
@@ -1468,8 +1468,7 @@ namespace Commands.Commands.Audit3dmFile
       List<Element<T>> list = new List<Element<T>>();
       List<Element<T>> list2 = new List<Element<T>>();
       double num = 0.0;
-      // When every item has 0 bytes, totalSize is 0 and each fraction is NaN. NaN never compares
-      // greater than sliceWidth, so every item then lands in the first part.
+      // When every item has 0 bytes, totalSize is 0, so each item counts as an equal share.
       double totalSize = elements.Sum((Element<T> x) => x.SizeInBytes);
 
       foreach (Element<T> item in elements)
@@ -1485,7 +1484,7 @@ namespace Commands.Commands.Audit3dmFile
         // add. So the first part always takes at least one item and keeps taking items until it
         // passes sliceWidth. Example: with fractions 0.2, 0.2, 0.6 and a width of 0.35, the first
         // part takes 0.2 and 0.2 (0.4), and 0.6 goes to the second part.
-        num += item.SizeInBytes / totalSize;
+        num += totalSize > 0 ? item.SizeInBytes / totalSize : 1.0 / elements.Count();
       }
 
       return new SliceResult<T>
