@@ -89,7 +89,7 @@ class BoxEditNumericUpDownViewModel : Rhino.UI.ViewModel
       PrefixText = "";
       ShowAlternateText = false;
 
-      if (UseRelativeValue)
+      if (UseRelativeValue && !OverrideUseRelative)
         if (!SetRelativeValue(value))
           rc = false;
         else
