@@ -225,8 +225,8 @@ public class StandardCalculator : CalculatorEngine
 
     m_value = result;
     m_entry = Format(result);
-    // Marked as entering so the next operator uses the parsed value through CurrentValue.
-    m_entering = true;
+    // Not marked as entering, so the next operator uses the parsed value through CurrentValue.
+    m_entering = false;
     DisplayText = m_entry;
     return true;
   }
