@@ -19,9 +19,9 @@ namespace Commands.Commands
             using (GetObject go = new GetObject())
             {
                 go.SubObjectSelect = false;
-                // A minimum of 0 with a maximum of -1 lets the user pick any number of objects,
-                // including none.
-                go.GetMultiple(0, -1);
+                // A minimum of 0 with a maximum of 0 lets the user pick any number of objects,
+                // including none, and finish with Enter.
+                go.GetMultiple(0, 0);
                 if (go.CommandResult() != Result.Success) { return go.CommandResult(); }
 
                 var objectCount = go.ObjectCount;
