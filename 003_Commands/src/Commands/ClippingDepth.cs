@@ -26,7 +26,7 @@ namespace Commands.Commands
 
             ObjRef[] objref = gor.Objects();
             // get defaults
-            ClippingPlaneObject first = objref.FirstOrDefault()?.Object() as ClippingPlaneObject;
+            ClippingPlaneObject first = objref.Select(o => o?.Object() as ClippingPlaneObject).FirstOrDefault(p => p != null);
             if (first == null) return Result.Cancel;
 
             double depth = first.ClippingPlaneGeometry.PlaneDepth;

@@ -29,9 +29,8 @@ namespace Commands.Commands.TestCommands
         return Result.Cancel;
 
       var objrefs = go.Objects();
-      // The first selection supplies the starting values. If it is not a clipping plane the
-      // command cancels, even when later picks are clipping planes.
-      var first = objrefs.FirstOrDefault()?.Object() as ClippingPlaneObject;
+      // The first clipping plane picked supplies the starting values; other objects are skipped.
+      var first = objrefs.Select(o => o?.Object() as ClippingPlaneObject).FirstOrDefault(p => p != null);
       if (null == first)
         return Result.Cancel;
 
