@@ -69,8 +69,8 @@ namespace Commands.Commands
             var basePointOptionIndex = getOption.AddOption(LocalizeCommandOptionName("BasePoint", 2416));
             var manualGap = Line.Unset;
 
-            // Loops until Enter or cancel. Either way the linetype is still built with whatever
-            // options were set, since the result of Get is not checked after the loop.
+            // Loops until Enter or cancel. A cancel ends the command; on Enter the linetype is
+            // built with whatever options were set.
             while (GetResult.Option == getOption.Get())
             {
                 var optionIndex = getOption.OptionIndex();
@@ -161,6 +161,9 @@ namespace Commands.Commands
                     _ = RhinoGet.GetPoint(LocalizeString("Set Base Point", 2413), true, out basePoint);
                 }
             }
+
+            if (getOption.CommandResult() == Result.Cancel)
+                return Result.Cancel;
 
             var linetype = new Linetype();
             linetype.Name = _name;
