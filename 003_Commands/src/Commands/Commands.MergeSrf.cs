@@ -276,7 +276,9 @@ namespace Commands.Commands
         public void Recompute()
         {
             // This writes the field directly, so no Result change is raised. Redraw lets the
-            // conduit pick up the new brep. Both inputs must already be set.
+            // conduit pick up the new brep. Nothing is merged until both inputs are set.
+            if (InputA == null || InputB == null)
+                return;
             _result = Brep.MergeSurfaces(InputA.Brep(), InputB.Brep(), Tolerance, Document.ModelAngleToleranceRadians, _pick2dA, _pick2dB, Model.Roundness, Smooth);
             Document.Views.Redraw();
         }
