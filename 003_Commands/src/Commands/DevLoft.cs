@@ -75,9 +75,9 @@ namespace Commands.Commands
     // This adds a fixed ruling that will be drawn and snapped to while the m_rulings will move for good looks.
     public int AddFixedRuling(double t0, double t1)
     {
-      // With fewer than two free rulings the pin is simply appended, so its position in the sorted
+      // With fewer than two pins the pin is simply appended, so its position in the sorted
       // order is not checked.
-      if (m_rulings.Count < 2) // initial state
+      if (m_fixed_rulings.Count < 2) // initial state
       {
         m_fixed_rulings.Add(new Point2d(t0, t1));
         m_rulings.Clear();
@@ -119,11 +119,11 @@ namespace Commands.Commands
 
     public void SetFixedRuling(int idx, double t0, double t1)
     {
-      // The index is checked against the free rulings, not the fixed list.
-      if (idx >= m_rulings.Count) return;
-      if (m_rulings.Count < 2)
+      // The index is checked against the fixed list.
+      if (idx >= m_fixed_rulings.Count) return;
+      if (m_fixed_rulings.Count < 2)
       {
-        m_fixed_rulings.Add(new Point2d(t0, t1));
+        m_fixed_rulings[idx] = new Point2d(t0, t1);
         m_rulings.Clear();
         return;
       }
