@@ -79,58 +79,50 @@ namespace Commands.Commands
       else
         vm.RulingDensity = m_ruling_density;
 
+      // Both the interactive and the scripted command offer the options with the preview.
       GetResult getrc = Rhino.Input.GetResult.Nothing;
-      if (script_mode)
-      {
-        DevRulingsConduit.Instance.vm = vm;
-        DevRulingsConduit.Instance.Enabled = true;
-        DevRulingsConduit.Instance.DrawCurvature = curvaturedisplay;
-        vm.UntwistRulings();
-        vm.ResetSurfaces();
-        doc?.Views?.Redraw();
+      DevRulingsConduit.Instance.vm = vm;
+      DevRulingsConduit.Instance.Enabled = true;
+      DevRulingsConduit.Instance.DrawCurvature = curvaturedisplay;
+      vm.UntwistRulings();
+      vm.ResetSurfaces();
+      doc?.Views?.Redraw();
 
-        getrc = GetResult.NoResult;
-        int density_index = -1, untwist_index = -1, add_index = -1, curvature_index = -1;
-        var density_option = new OptionInteger(vm.RulingDensity, true, 2);
-        var curvature_option = new OptionToggle(curvaturedisplay, LOC.COMMANDOPTIONVALUE("No"), LOC.COMMANDOPTIONVALUE("Yes"));
-        while (true)
+      getrc = GetResult.NoResult;
+      int density_index = -1, untwist_index = -1, add_index = -1, curvature_index = -1;
+      var density_option = new OptionInteger(vm.RulingDensity, true, 2);
+      var curvature_option = new OptionToggle(curvaturedisplay, LOC.COMMANDOPTIONVALUE("No"), LOC.COMMANDOPTIONVALUE("Yes"));
+      while (true)
+      {
+        var gp = new GetOption();
+        gp.AcceptNothing(true);
+        gp.SetCommandPrompt(LOC.STR("Press Enter to accept."));
+        density_index = gp.AddOptionInteger(LOC.COMMANDOPTIONNAME("Density"), ref density_option, LOC.STR("Ruling density"));
+        untwist_index = gp.AddOption(LOC.COMMANDOPTIONNAME("Untwist"));
+        add_index = gp.AddOption(LOC.COMMANDOPTIONNAME("AddRuling"));
+        curvature_index = gp.AddOptionToggle(LOC.COMMANDOPTIONNAME("CurvatureDisplay"), ref curvature_option);
+        getrc = gp.Get();
+        if (getrc != GetResult.Option)
+          break;
+        if (density_index == gp.Option().Index)
         {
-          var gp = new GetOption();
-          gp.AcceptNothing(true);
-          gp.SetCommandPrompt(LOC.STR("Press Enter to accept."));
-          density_index = gp.AddOptionInteger(LOC.COMMANDOPTIONNAME("Density"), ref density_option, LOC.STR("Ruling density"));
-          untwist_index = gp.AddOption(LOC.COMMANDOPTIONNAME("Untwist"));
-          add_index = gp.AddOption(LOC.COMMANDOPTIONNAME("AddRuling"));
-          curvature_index = gp.AddOptionToggle(LOC.COMMANDOPTIONNAME("CurvatureDisplay"), ref curvature_option);
-          getrc = gp.Get();
-          if (getrc != GetResult.Option)
-            break;
-          if (density_index == gp.Option().Index)
-          {
-            vm.RulingDensity = density_option.CurrentValue;
-            vm.UntwistRulings();
-          }
-          else if (untwist_index == gp.Option().Index)
-            vm.UntwistRulings();
-          else if (add_index == gp.Option().Index)
-            AddRulings(vm);
-          else if (curvature_index == gp.Option().Index)
-          {
-            curvaturedisplay = !curvaturedisplay;
-            DevRulingsConduit.Instance.DrawCurvature = curvaturedisplay;
-            doc?.Views?.Redraw();
-          }
+          vm.RulingDensity = density_option.CurrentValue;
+          vm.UntwistRulings();
         }
-        DevRulingsConduit.Instance.Enabled = false;
+        else if (untwist_index == gp.Option().Index)
+          vm.UntwistRulings();
+        else if (add_index == gp.Option().Index)
+          AddRulings(vm);
+        else if (curvature_index == gp.Option().Index)
+        {
+          curvaturedisplay = !curvaturedisplay;
+          DevRulingsConduit.Instance.DrawCurvature = curvaturedisplay;
+          doc?.Views?.Redraw();
+        }
       }
-      else
-      {
-        vm.UntwistRulings();
-        vm.ResetSurfaces();
-      }
+      DevRulingsConduit.Instance.Enabled = false;
 
-      // Pressing Enter at the option prompt gives Nothing, and the non-scripted path never changes
-      // getrc from Nothing, so both paths reach surface creation.
+      // Pressing Enter at the option prompt gives Nothing, which goes on to surface creation.
       if (getrc == Rhino.Input.GetResult.Nothing)
       {
         var surfs = vm.Surfaces;
@@ -463,9 +455,9 @@ namespace Commands.Commands
 
               if (gpp.PointOnCurve(out ct) != null)
               {
-                // The second pick is constrained to a single rail, but ct is mapped through the
-                // joined polycurve's segment parameters as well.
-                double other_end = curve.SegmentCurveParameter(ct);
+                // The second pick is constrained to a single rail, so ct is already that rail's
+                // own parameter.
+                double other_end = ct;
                 if (rail_index == 0)
                   vm.AddFixedRuling(rail_t, other_end);
                 else
