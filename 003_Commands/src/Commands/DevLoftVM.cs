@@ -187,9 +187,10 @@ namespace Commands.Commands
       {
         if (value == m_b_flip0)
           return;
-        // Changing a flip does not clear the cached rail, so it takes effect only after the input
-        // curve is set again or the rails are cleared.
+        // Changing a flip clears the cached rail and surfaces, so the rail is rebuilt on next use.
         m_b_flip0 = value;
+        m_loft.Rail0 = null;
+        ResetSurfaces();
       }
     }
     public bool Flip1
@@ -203,6 +204,8 @@ namespace Commands.Commands
         if (value == m_b_flip1)
           return;
         m_b_flip1 = value;
+        m_loft.Rail1 = null;
+        ResetSurfaces();
       }
     }
     public Rhino.Geometry.Curve InputCurve0
@@ -232,6 +235,7 @@ namespace Commands.Commands
       m_input_curve0 = null;
       m_input_curve1 = null;
       m_loft = new DevLoft();
+      ResetSurfaces();
       Document?.Views?.Redraw();
     }
     uint m_doc_rsn;
