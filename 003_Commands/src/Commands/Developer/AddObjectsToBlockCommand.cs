@@ -104,7 +104,8 @@ namespace Commands.Commands.Developer
                 geometry.Add(geom);
                 attributes.Add(objref.Object().Attributes);
             }
-            doc.InstanceDefinitions.ModifyGeometry(instance.InstanceDefinition.Index, geometry, attributes);
+            if (!doc.InstanceDefinitions.ModifyGeometry(instance.InstanceDefinition.Index, geometry, attributes))
+                return Result.Failure;
             doc.Objects.UnselectAll();
             foreach (ObjRef objref in rhObjects)
                 doc.Objects.Delete(objref, false);
