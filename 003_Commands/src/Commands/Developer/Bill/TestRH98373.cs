@@ -149,7 +149,10 @@ namespace Commands.Commands.Developer.Bill
       failures += RunCase(doc, "AddCurveObject(ON_BezierCurve)", () =>
       {
         // A new source line is added on each call, so the armed run has its own curve to convert.
+        bool armed = _armed;
+        _armed = false;
         Guid src = doc.Objects.AddLine(new Point3d(0, 0, 0), new Point3d(10, 10, 0));
+        _armed = armed;
         return Invoke(rs, "ConvertCurveToBezier", src.ToString(), false);
       });
 
