@@ -149,9 +149,9 @@ namespace Commands.Commands.Developer
       Plane plane = new Plane();
       plane.Origin = pt0;
       Vector3d xAx = new Vector3d(110, 120, 0);
-      // The X axis crossed with world Z gives (120, -110, 0), perpendicular to X within the XY
+      // World Z crossed with the X axis gives (-120, 110, 0), perpendicular to X within the XY
       // plane.
-      Vector3d yAx = Vector3d.CrossProduct(xAx, Vector3d.ZAxis);
+      Vector3d yAx = Vector3d.CrossProduct(Vector3d.ZAxis, xAx);
 
       xAx.Unitize();
       yAx.Unitize();
@@ -160,9 +160,12 @@ namespace Commands.Commands.Developer
       plane.ZAxis = Vector3d.ZAxis;
 
       // Create 2D points
-      Point2d dimPt0 = new Point2d(pt0.X, pt0.Y);
-      Point2d dimPt1 = new Point2d(pt1.X, pt1.Y);
-      Point2d dimPt2 = new Point2d(pt2.X, pt2.Y);
+      plane.RemapToPlaneSpace(pt0, out Point3d loc0);
+      plane.RemapToPlaneSpace(pt1, out Point3d loc1);
+      plane.RemapToPlaneSpace(pt2, out Point3d loc2);
+      Point2d dimPt0 = new Point2d(loc0.X, loc0.Y);
+      Point2d dimPt1 = new Point2d(loc1.X, loc1.Y);
+      Point2d dimPt2 = new Point2d(loc2.X, loc2.Y);
 
       LinearDimension linDim0 = new LinearDimension(plane, dimPt0, dimPt1, dimPt2);
       // Aligned makes the dimension measure along the slanted line instead of horizontally or
