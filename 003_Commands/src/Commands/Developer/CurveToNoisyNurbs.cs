@@ -291,15 +291,15 @@ namespace Commands.Commands.Developer
                         Point3d snapped_pt;
                         NS.Points.GetPoint(i, j, out snapped_pt);
                         var weight = NS.IsRational ? NS.Points.GetWeight(i, j) : 1.0;
-                        if (snapYZ && Plane.WorldYZ.DistanceTo(snapped_pt) < snap_tol)
+                        if (snapYZ && System.Math.Abs(Plane.WorldYZ.DistanceTo(snapped_pt)) < snap_tol)
                         {
                             snapped_pt.X = 0.0;
                         }
-                        if (snapZX && Plane.WorldZX.DistanceTo(snapped_pt) < snap_tol)
+                        if (snapZX && System.Math.Abs(Plane.WorldZX.DistanceTo(snapped_pt)) < snap_tol)
                         {
                             snapped_pt.Y = 0.0;
                         }
-                        if (snapXY && Plane.WorldXY.DistanceTo(snapped_pt) < snap_tol)
+                        if (snapXY && System.Math.Abs(Plane.WorldXY.DistanceTo(snapped_pt)) < snap_tol)
                         {
                             snapped_pt.Z = 0.0;
                         }
