@@ -692,7 +692,7 @@ namespace Commands.Commands.Developer
     {
       using (var e = new NamedParametersEventArgs())
       {
-        e.Set("mode", 2097154);
+        e.Set("mode", 2097152);
         e.Set("sn", obj.RuntimeSerialNumber);
         HostUtils.ExecuteNamedCallback("SectionTools", e);
         if (e.TryGetGuid("IsDrawingBlock", out Guid rslt))
