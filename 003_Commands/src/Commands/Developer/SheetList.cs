@@ -84,9 +84,9 @@ namespace Commands.Commands.Developer
                 //move to page - direction is the offset vect
                 doc.Objects.Transform(id1, Transform.Translation(t1.Direction), true);
 
-                // Top-right corner of the page-name box, taken before the move, so it sits at the
-                // origin offset rather than the moved position.
-                var p = new Point3d(bbox1.Corner(false, true, true));
+                // Top-right corner of the page-name box, shifted by the same move, so it sits at
+                // the moved position.
+                var p = new Point3d(bbox1.Corner(false, true, true)) + t1.Direction;
 
                 //add the contents, create objref and get bounding box
                 var id2 = doc.Objects.AddText(c.Value);
