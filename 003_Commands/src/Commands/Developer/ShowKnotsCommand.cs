@@ -243,7 +243,9 @@ namespace Commands.Commands.Developer
                     RhinoObject rhinoObj = _doc.Objects.FindId(surfaceId);
                     if (rhinoObj != null && rhinoObj.Visible)
                     {
-                        if (rhinoObj.Geometry is Brep brepGeometry &&
+                        Brep brepGeometry = rhinoObj.Geometry as Brep ??
+                            (rhinoObj.Geometry as Surface)?.ToBrep();
+                        if (brepGeometry != null &&
                             brepGeometry.Faces.Count > 0)
                         {
                             // Draw the knots on every face.
