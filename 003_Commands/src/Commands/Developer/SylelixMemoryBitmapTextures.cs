@@ -115,10 +115,10 @@ namespace Commands.Commands.Developer
       Color color = Color.AliceBlue;
       lock (locker)
       {
-        // Fraction maps u into (-1, 1), and negatives clamp to 0; for u = 0.55 on a width of 10, x
+        // Fraction maps u into (-1, 1), and negatives wrap into [0, 1); for u = 0.55 on a width of 10, x
         // = 5.
-        var x = Math.Max(0, Math.Min((int)(uvw.X.Fraction() * BitmapTexture.Width), BitmapTexture.Width));
-        var y = Math.Max(0, Math.Min((int)(uvw.Y.Fraction() * BitmapTexture.Height), BitmapTexture.Height));
+        var x = Math.Max(0, Math.Min((int)((uvw.X.Fraction() + 1).Fraction() * BitmapTexture.Width), BitmapTexture.Width));
+        var y = Math.Max(0, Math.Min((int)((uvw.Y.Fraction() + 1).Fraction() * BitmapTexture.Height), BitmapTexture.Height));
         color = BitmapTexture.GetPixel(x, y);
       }
 
