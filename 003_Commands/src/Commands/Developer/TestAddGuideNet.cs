@@ -90,8 +90,8 @@ namespace Commands.Commands.Developer
 
          for (int i = 0; i < m_guides.Count(); ++i)
          {
-            // Guides whose stored space equals the current active space are skipped.
-            if (m_guides[i].activeSpace == e.RhinoDoc.ActiveSpace)
+            // Guides whose stored space differs from the current active space are skipped.
+            if (m_guides[i].activeSpace != e.RhinoDoc.ActiveSpace)
                continue;
 
             e.Display.DrawInferenceLine(m_guides[i].line.m_from, m_guides[i].line.m_to, Rhino.ApplicationSettings.SmartTrackSettings.GuideColor, Rhino.Display.DisplayPipeline.InferenceLineType.FadedExtension);
