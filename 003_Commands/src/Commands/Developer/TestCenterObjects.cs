@@ -36,6 +36,7 @@ namespace Commands.Commands.Developer
 
    var getOption = new GetOption();
    getOption.SetCommandPrompt("Select Centering Method");
+   getOption.AcceptNothing(true);
    getOption.AddOptionToggle("CPlane", ref optCPlane);
    getOption.AddOptionToggle("PerObject", ref optPerObject);
 
@@ -45,6 +46,8 @@ namespace Commands.Commands.Developer
     getOption.Get();
    }
    while (getOption.Result() == GetResult.Option);
+   if (getOption.Result() == GetResult.Cancel)
+    return Result.Cancel;
    
    var bbox = BoundingBox.Unset;
 
