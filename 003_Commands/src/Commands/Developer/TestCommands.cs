@@ -41,6 +41,7 @@ namespace Commands.Commands.Developer
     protected override Result RunCommand(RhinoDoc doc, RunMode mode)
     {
       _doc = doc;
+      RhinoView.Modified -= OnViewModified;
       RhinoView.Modified += OnViewModified;
 
       var x = RhinoAppSettings.GetInteger(_settingX, 0);
@@ -56,6 +57,7 @@ namespace Commands.Commands.Developer
       // command again removes them, restores a scale of 1 and ends with Cancel.
       if (_doc.ViewUserInterface.RemoveByGroupId(Id) != 0)
       {
+        RhinoView.Modified -= OnViewModified;
         _va.HorizontalViewportScale = 1;
         _va.VerticalViewportScale = 1;
         DisplayModeDescription.UpdateDisplayMode(_displayMode);
