@@ -27,7 +27,7 @@ namespace Commands.Commands.Developer
         return go.CommandResult();
 
       // Read before writing so Toggle flips the stored value; default false when unset.
-      bool currentValue = Settings.GetBool("EnableDocumentSectionStyles", false);
+      bool currentValue = PersistentSettings.RhinoAppSettings.GetBool("EnableDocumentSectionStyles", false);
 
       if (go.OptionIndex()==iOn)
         PersistentSettings.RhinoAppSettings.SetBool("EnableDocumentSectionStyles", true);
