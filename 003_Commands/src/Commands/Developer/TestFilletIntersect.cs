@@ -101,6 +101,8 @@ namespace Commands.Commands.Developer
         return rc;
 
       var be = objref.Edge();
+      if (be == null)
+        return Result.Failure;
 
       var go = new GetOption();
       go.AcceptNothing(true);
@@ -199,7 +201,10 @@ namespace Commands.Commands.Developer
           var events_f0 = Rhino.Geometry.Intersect.Intersection.CurveSurface(nurbsCircle, f0, doc.ModelAbsoluteTolerance, RhinoMath.ZeroTolerance);
           var events_f1 = Rhino.Geometry.Intersect.Intersection.CurveSurface(nurbsCircle, f1, doc.ModelAbsoluteTolerance, RhinoMath.ZeroTolerance);
 
-          // Uses the first intersection event of each face; an empty result would throw here.
+          if (events_f0 == null || events_f0.Count == 0 || events_f1 == null || events_f1.Count == 0)
+            return null;
+
+          // Uses the first intersection event of each face.
           events_f0[0].SurfacePointParameter(out var u0, out var v0);
           events_f1[0].SurfacePointParameter(out var u1, out var v1);
 
