@@ -27,7 +27,7 @@ namespace Commands.Commands.Developer
         return go.CommandResult();
 
       // Unset reads as false, so the first Toggle turns usage visibility on.
-      bool currentValue = Settings.GetBool("LinetypeUsage", false);
+      bool currentValue = PersistentSettings.RhinoAppSettings.GetBool("LinetypeUsage", false);
 
       if (go.OptionIndex() == iOn)
         PersistentSettings.RhinoAppSettings.SetBool("LinetypeUsage", true);
