@@ -22,9 +22,10 @@ namespace Commands.Commands.Developer
       RhinoViewport vp = doc.Views.ActiveView.ActiveViewport;
       using (ViewInfo vi = new ViewInfo(vp))
       {
-        // The projection change is made on the ViewInfo built from the viewport, which is disposed
-        // when the block ends.
+        // The projection change is made on the ViewInfo built from the viewport, then set back on
+        // the viewport before the ViewInfo is disposed when the block ends.
         vi.Viewport.ChangeToParallelReflectedProjection();
+        vp.SetViewProjection(vi.Viewport, true);
       }
 
       doc.Views.Redraw();
