@@ -45,7 +45,7 @@ namespace Commands.Commands.Developer
         {
           if(plcs[i].IsClosed)
           {
-            var plca = AreaMassProperties.Compute(plcs[i].ToPolylineCurve()).Area;
+            var plca = AreaMassProperties.Compute(plcs[i].ToPolylineCurve())?.Area ?? -1.0;
             if(plca >= area)
             {
               area = plca;
