@@ -160,7 +160,11 @@ namespace Commands.Commands.Developer
       failures += RunCase(doc, "AddCurveObject(ON_BezierCurve)", delegate
       {
         // The line is added inside the call so that each run has a fresh curve to convert.
+        // The handler is held off while the line is added, so only the converted curve is deleted.
+        bool armed = _armed;
+        _armed = false;
         var id = doc.Objects.AddLine(Rhino.Geometry.Point3d.Origin, new Rhino.Geometry.Point3d(10, 10, 0));
+        _armed = armed;
         return Invoke(rs, "ConvertCurveToBezier", new object[] { id.ToString(), false });
       });
 
