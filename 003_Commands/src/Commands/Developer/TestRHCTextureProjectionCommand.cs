@@ -157,7 +157,8 @@ namespace Commands.Commands.Developer
 
       // Create a custom mesh mapping from the mapping mesh of the original one.
       Mesh m = null;
-      tm.TryGetMappingMesh(out m);
+      if (tm == null || !tm.TryGetMappingMesh(out m))
+        return Result.Failure;
       TextureMapping other = TextureMapping.CreateCustomMeshMapping(m);
       // Timing starts here, so the duplication and custom mapping creation above are excluded from
       // the reported times.
