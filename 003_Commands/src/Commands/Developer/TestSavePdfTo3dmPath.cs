@@ -27,7 +27,7 @@ namespace Commands.Commands.Developer
 				return go.CommandResult();
 
 			// Captured first because the Toggle branch writes its negation; false when never set.
-			bool currentValue = Settings.GetBool("CustomPdfSavePath", false);
+			bool currentValue = PersistentSettings.RhinoAppSettings.GetBool("CustomPdfSavePath", false);
 
 			if (go.OptionIndex() == iOn)
 				PersistentSettings.RhinoAppSettings.SetBool("CustomPdfSavePath", true);
