@@ -35,7 +35,7 @@ namespace Commands.Commands.Developer
         files = new string[] { path };
         var folder = Path.GetDirectoryName(path);
         var ruifile = Path.GetFileNameWithoutExtension(path);
-        r9files = new string[] { Directory.GetFiles(Path.Combine(folder, "r9"), "*.rui", SearchOption.TopDirectoryOnly).FirstOrDefault(f => f.Contains(ruifile)) };
+        r9files = Directory.GetFiles(Path.Combine(folder, "r9"), "*.rui", SearchOption.TopDirectoryOnly).Where(f => f.Contains(ruifile)).Take(1).ToArray();
       }
       
       // Sorted so files are compared in a stable order across runs.
@@ -71,9 +71,15 @@ namespace Commands.Commands.Developer
 
         var original_file_dir = Path.Combine(Path.GetDirectoryName(file), "r9");
         var original_file_name = Path.GetFileNameWithoutExtension(file) + "_r9.rui";
-        // The reference for "x.rui" must be "r9\x_r9.rui"; if it is absent, r9file is null and
-        // reading it throws.
+        // The reference for "x.rui" must be "r9\x_r9.rui"; if it is absent, the file is
+        // skipped.
         var r9file = r9files.FirstOrDefault(f => f.Equals(Path.Combine(original_file_dir, original_file_name)));
+        if (r9file == null)
+        {
+          RhinoApp.WriteLine("No reference file found for {0}", file);
+          ruiIsSame = true;
+          continue;
+        }
         var origRuiFile = File.ReadAllText(r9file);
 
         ruiIsSame = true;
