@@ -251,14 +251,16 @@ namespace Commands.Commands.Developer
                     if (rhObj == null || !rhObj.Visible) continue;
 
                     Surface surface = null;
+                    Brep brep = rhObj.Geometry as Brep;
 
-                    // A plain Surface is assigned to surface, but the drawing below runs only for
-                    // Brep faces.
+                    // A plain Surface is assigned to surface and turned into a Brep, so the
+                    // drawing below runs for its faces too.
                     if (rhObj.Geometry is Surface rhSurface)
                     {
                         surface = rhSurface;
+                        brep = rhSurface.ToBrep();
                     }
-                    else if (rhObj.Geometry is Brep brep && brep.Faces.Count > 0)
+                    if (brep != null && brep.Faces.Count > 0)
                     {
                         foreach (var face in brep.Faces)
                         {
