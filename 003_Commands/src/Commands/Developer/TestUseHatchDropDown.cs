@@ -27,7 +27,7 @@ namespace Commands.Commands.Developer
         return go.CommandResult();
 
       // Unset reads as false, so the first Toggle turns the drop-down on.
-      bool currentValue = Settings.GetBool("UseHatchDropDown", false);
+      bool currentValue = PersistentSettings.RhinoAppSettings.GetBool("UseHatchDropDown", false);
 
       if (go.OptionIndex() == iOn)
         PersistentSettings.RhinoAppSettings.SetBool("UseHatchDropDown", true);
