@@ -43,6 +43,10 @@ namespace Commands.Commands.Developer
         if (edge == null)
           return Result.Failure;
 
+        // Edges from an object other than the first one picked abort the command.
+        if (obj.ObjectId != objects[0].ObjectId)
+          return Result.Failure;
+
         edgeIndices.Add(edge.EdgeIndex);
         if (brep == null)
           brep = edge.Brep;
