@@ -211,7 +211,7 @@ namespace Commands.Commands.Developer
 
       // Only a point, or Enter with a view available, goes on to set gravity. Any other result
       // ends the command.
-      if (gp.Result() != GetResult.Point && gp.Result() != GetResult.Nothing)
+      if (gp.Result() != GetResult.Point)
       {
         if (gp.Result() != GetResult.Nothing || gp.View() == null)
         {
