@@ -56,10 +56,10 @@ namespace Commands.Commands.Developer
             screenLoc.Y += doc.Views.ActiveView.ScreenRectangle.Y;
 
             // Adjust the position based on the DPI scale
-            screenLoc.X = (int)(screenLoc.X / 1.5);
-            // Dividing by 1.5 assumes a fixed display scale of 150%; at any other scale the popup
-            // will not line up with the edge.
-            screenLoc.Y = (int)(screenLoc.Y / 1.5);
+            double scale = Eto.Forms.Screen.FromPoint(new PointF((float)screenLoc.X, (float)screenLoc.Y)).LogicalPixelSize;
+            screenLoc.X = (int)(screenLoc.X / scale);
+            // Dividing by the display's own scale keeps the popup lined up with the edge.
+            screenLoc.Y = (int)(screenLoc.Y / scale);
 
             GTooltip cp = new GTooltip(new Eto.Drawing.Point((int)screenLoc.X, (int)screenLoc.Y));
             cp.Show();
