@@ -58,7 +58,7 @@ namespace Commands.Commands
             }
 
             // With one surface there is nothing to pair it with inside the selection, so every
-            // other visible surface or SubD in the document becomes a candidate.
+            // other visible surface, polysurface, extrusion or SubD in the document becomes a candidate.
             if (surfaces.Count == 1)
             {
                 List<Brep> tempBreps;
@@ -230,7 +230,8 @@ namespace Commands.Commands
 
             foreach (var obj in objs)
             {
-                if (obj.ObjectType == ObjectType.Surface || obj.ObjectType == ObjectType.SubD)
+                if (obj.ObjectType == ObjectType.Surface || obj.ObjectType == ObjectType.SubD ||
+                    obj.ObjectType == ObjectType.Brep || obj.ObjectType == ObjectType.Extrusion)
                 {
                     // Only the start object is excluded, so other faces of a polysurface are not
                     // in this list.
