@@ -284,38 +284,44 @@ namespace Commands.Commands
       bool pending_reverse = false;
       bool pending_reset = false;
 
+      // Kept so they can be unhooked when the command ends; the view model outlives the command.
+      EventHandler<Tuple<Rhino.Display.ColorStop[], bool>> on_panel_stops = (_, args) =>
+      {
+        pending_panel_stops = args.Item1;
+        pending_panel_is_dragging = args.Item2;
+        // TimeoutActiveGet makes the pending get return GetResult.Timeout, which is handled at
+        // the top of the loop.
+        doc.TimeoutActiveGet();   // wake the active get so the loop picks up the change
+      };
+      EventHandler<int> on_panel_fill_style = (_, idx) =>
+      {
+        pending_fill_style = idx;
+        doc.TimeoutActiveGet();
+      };
+      EventHandler<double> on_panel_repeat = (_, r) =>
+      {
+        pending_repeat = r;
+        doc.TimeoutActiveGet();
+      };
+      EventHandler on_panel_reverse = (_, __) =>
+      {
+        pending_reverse = true;
+        doc.TimeoutActiveGet();
+      };
+      EventHandler on_panel_reset = (_, __) =>
+      {
+        pending_reset = true;
+        doc.TimeoutActiveGet();
+      };
       // Wire the properties panel to push changes into our inner loop
       if (view_model != null)
       {
         view_model.CommandIsRunning = true;
-        view_model.PanelStopsChanged += (_, args) =>
-        {
-          pending_panel_stops = args.Item1;
-          pending_panel_is_dragging = args.Item2;
-          // TimeoutActiveGet makes the pending get return GetResult.Timeout, which is handled at
-          // the top of the loop.
-          doc.TimeoutActiveGet();   // wake the active get so the loop picks up the change
-        };
-        view_model.PanelFillStyleChanged += (_, idx) =>
-        {
-          pending_fill_style = idx;
-          doc.TimeoutActiveGet();
-        };
-        view_model.PanelRepeatChanged += (_, r) =>
-        {
-          pending_repeat = r;
-          doc.TimeoutActiveGet();
-        };
-        view_model.PanelReverseGradient += (_, __) =>
-        {
-          pending_reverse = true;
-          doc.TimeoutActiveGet();
-        };
-        view_model.PanelResetGradientBoundary += (_, __) =>
-        {
-          pending_reset = true;
-          doc.TimeoutActiveGet();
-        };
+        view_model.PanelStopsChanged += on_panel_stops;
+        view_model.PanelFillStyleChanged += on_panel_fill_style;
+        view_model.PanelRepeatChanged += on_panel_repeat;
+        view_model.PanelReverseGradient += on_panel_reverse;
+        view_model.PanelResetGradientBoundary += on_panel_reset;
         view_model.SyncFromCommand(working);
         view_model.SyncOptionsFromCommand(CurrentFillStyleIndex(gradient_enabled, working), repeat, reflected);
       }
@@ -548,7 +554,14 @@ namespace Commands.Commands
       // Clearing this flag lets the panel act on its own again instead of routing changes through
       // the command.
       if (view_model != null)
+      {
         view_model.CommandIsRunning = false;
+        view_model.PanelStopsChanged -= on_panel_stops;
+        view_model.PanelFillStyleChanged -= on_panel_fill_style;
+        view_model.PanelRepeatChanged -= on_panel_repeat;
+        view_model.PanelReverseGradient -= on_panel_reverse;
+        view_model.PanelResetGradientBoundary -= on_panel_reset;
+      }
 
       // Cancel restores each snapshot. Hatches deleted during the session are skipped because
       // FindId returns null.
