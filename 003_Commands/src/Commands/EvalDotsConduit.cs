@@ -110,7 +110,7 @@ namespace Commands.Commands
                     {
                         // Normals and Dists may be shorter than EvalPoints. Samples past their end
                         // are skipped instead of raising an index error.
-                        if (dot.Normals.Count == i || dot.Dists.Count == i)
+                        if (dot.Normals.Count <= i || dot.Dists.Count <= i)
                             continue;
                         if (dot.Normals[i] == Vector3d.Unset)
                             continue;
@@ -169,7 +169,7 @@ namespace Commands.Commands
                     var endPoints = new List<Point3d>();
                     for (int i = 0; i < dot.EvalPoints.Count; i++)
                     {
-                        if (dot.Normals.Count == i || dot.Angles.Count == i)
+                        if (dot.Normals.Count <= i || dot.Angles.Count <= i)
                             continue;
                         if (dot.Normals[i] == Vector3d.Unset)
                             continue;
@@ -221,7 +221,7 @@ namespace Commands.Commands
                     var endPoints = new List<Point3d>();
                     for (int i = 0; i < dot.EvalPoints.Count; i++)
                     {
-                        if (dot.Normals.Count == i || dot.Rels.Count == i)
+                        if (dot.Normals.Count <= i || dot.Rels.Count <= i)
                             continue;
                         if (dot.Normals[i] == Vector3d.Unset)
                             continue;
@@ -326,15 +326,15 @@ namespace Commands.Commands
                 return;
             if (!Model.CurrentProfile.ConduitVisible)
                 return;
-            var cameraLocation = this.Doc.Views.ActiveView.ActiveViewport.CameraLocation;
-            var cameraZ = this.Doc.Views.ActiveView.ActiveViewport.CameraZ;
+            var cameraLocation = e.Viewport.CameraLocation;
+            var cameraZ = e.Viewport.CameraZ;
             if (Model.CurrentDotIndex == -1)
                 return;
             var dot = Model.EvaluationDots.FirstOrDefault(d => d.id == Model.CurrentDotIndex);
             if (dot == null)
                 return;
-            var vec = this.Doc.Views.ActiveView.ActiveViewport.CameraY;
-            this.Doc.Views.ActiveView.ActiveViewport.GetWorldToScreenScale(dot.MinG0, out var scale);
+            var vec = e.Viewport.CameraY;
+            e.Viewport.GetWorldToScreenScale(dot.MinG0, out var scale);
             // CameraY is scaled by 40 divided by the world-to-screen scale at MinG0. This keeps
             // the leaders about 40 pixels long at any zoom.
             vec *= (40 / scale);

@@ -393,8 +393,8 @@ namespace Commands.Commands.GlobalEdgeContinuity
       if (Model.EvaluationDots.Count == 0) return;
       if (!Model.CurrentProfile.ConduitVisible) return;
 
-      Point3d cameraLocation = Doc.Views.ActiveView.ActiveViewport.CameraLocation;
-      Vector3d cameraZ = Doc.Views.ActiveView.ActiveViewport.CameraZ;
+      Point3d cameraLocation = e.Viewport.CameraLocation;
+      Vector3d cameraZ = e.Viewport.CameraZ;
 
       // Labels in the overlay are drawn only for selected dots.
       if (Model.CurrentDotIndices.Count == 0) return;
@@ -406,10 +406,10 @@ namespace Commands.Commands.GlobalEdgeContinuity
         var dot = Model.EvaluationDots.FirstOrDefault(d => d.id == selectedId);
         if (dot == null) continue;
 
-        var vec = Doc.Views.ActiveView.ActiveViewport.CameraY;
+        var vec = e.Viewport.CameraY;
         // The 40-pixel leader is converted to model units at the dot's MinG0 point. For example,
         // at 20 pixels per unit the leader is 2 units along the camera's up direction.
-        Doc.Views.ActiveView.ActiveViewport.GetWorldToScreenScale(dot.MinG0, out double pixelsPerUnit);
+        e.Viewport.GetWorldToScreenScale(dot.MinG0, out double pixelsPerUnit);
         vec = vec * (40 / pixelsPerUnit);
 
         try
