@@ -227,12 +227,12 @@ namespace Commands.Commands.ExportBlockAttributes
 
     /// <summary>
     /// Guarantees a decimal point so whole numbers read as coordinates, for example 5 becomes
-    /// "5.0"; a formatted number without '.' always gets ".0" appended.
+    /// "5.0"; a formatted number without '.' or the current decimal separator gets ".0" appended.
     /// </summary>
     static private string FormatDouble(double d)
     {
       string s = Localization.FormatNumber(d);
-      if( s.IndexOf('.') == -1 )
+      if( s.IndexOf('.') == -1 && s.IndexOf(System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, StringComparison.Ordinal) == -1 )
         s += ".0";
       return s;
     }
