@@ -395,10 +395,9 @@ namespace Commands.Commands
                                 // loop is left at this point, and the view still updates below.
                                 if (Vector3f.Unset == normal0 || Vector3f.Unset == normal1)
                                     break;
-                                // This call does not clamp the cosine, unlike
-                                // MakeBreakAngleEdgeList. A value slightly past ±1 gives NaN, and
-                                // NaN would then be stored as the angle.
-                                var angle = Math.Acos(normal0 * normal1 / (normal0.Length * normal1.Length));
+                                // The cosine is clamped to [-1, 1], as in MakeBreakAngleEdgeList, so
+                                // a value slightly past ±1 cannot give NaN.
+                                var angle = Math.Acos(RhinoMath.Clamp(normal0 * normal1 / (normal0.Length * normal1.Length), -1.0, 1.0));
                                 if (bGreaterThan)
                                     GreaterThanAngleDegrees = RhinoMath.ToDegrees(angle);
                                 else
