@@ -362,6 +362,7 @@ namespace Commands.Commands
             {
               b_only_want_the_border = border_option.CurrentValue;
               // Turning Border off returns to plain Extract and drops any earlier copy choice.
+              b_want_to_extract_a_copy = false;
               Mode = b_only_want_the_border ? CommandMode.Border : CommandMode.Extract; // the toggle value sets the mode
             }
             else if (copy_index == go.Option().Index)

@@ -248,6 +248,7 @@ namespace Commands.Commands
           {
             bShowBorderEdges = boolBorder.CurrentValue;
             // Turning Border off returns to Extract, not to a copy.
+            bMakeCopy = false;
             Mode = bShowBorderEdges ? CommandMode.Border : CommandMode.Extract;
           }
 

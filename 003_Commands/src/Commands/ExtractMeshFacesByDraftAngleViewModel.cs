@@ -165,6 +165,7 @@ namespace Commands.Commands
         else if (index == opt_border)
         {
           border = border_toggle.CurrentValue;
+          copy = false;
           Mode = border ? CommandMode.Border : CommandMode.Extract;
         }
         else if (index == opt_copy)

@@ -341,6 +341,7 @@ namespace Commands.Commands
           else if (borderOnlyIndex == gm.Option().Index)
           {
             border = borderOnly.CurrentValue;
+            copy = false;
             Mode = border ? CommandMode.Border : CommandMode.Extract;
           }
           else if (makeCopyIndex == gm.Option().Index)
