@@ -145,7 +145,8 @@ namespace Commands.Commands.FillSrf
 							{
 								// Re-shows the hidden patch being edited; objref is null for a new
 								// patch.
-								doc.Objects.Show(objref, true);
+								if (objref != null)
+									doc.Objects.Show(objref, true);
 								return Result.Cancel;
 							}
 							else if (res == GetResult.Nothing)
