@@ -166,10 +166,10 @@ namespace Commands.Commands.FillSrf
         Height = 20
       };
       stiffnessSlider.BindDataContext(sl => sl.Value1, (FillSrfViewModel vm) => vm.Stiffness, DualBindingMode.TwoWay);
-      // The range is set before the starting value so that 0 lies inside 0..100 when it is
-      // assigned.
+      // The range is set before the starting value so that the stored stiffness lies inside 0..100
+      // when it is assigned.
       stiffnessSlider.SetMinMax(0, 100);
-      stiffnessSlider.Value1 = 0;
+      stiffnessSlider.Value1 = ViewModel.Stiffness;
       // The two-way binding alone is not relied on to push the stiffness. The view model is set
       // again when the slider reports "OnEndChanged", so a drag commits its value once it ends. A
       // null value is ignored and leaves Stiffness unchanged.
@@ -203,10 +203,10 @@ namespace Commands.Commands.FillSrf
       // Degree, UV rotation and the span counts are enabled only while no starting surface is
       // chosen. Once InputSurface is set, these controls are greyed out.
       degreeSlider.BindDataContext(sl => sl.Enabled, Binding.Property((FillSrfViewModel vm) => vm.InputSurface).Convert((inputSurface) => inputSurface == null, null), DualBindingMode.OneWay);
-      // The range 3..5 is set before the value 5 is assigned, so the starting degree sits at the
-      // top of the allowed range.
+      // The range 3..5 is set before the stored degree is assigned, so the starting degree sits
+      // inside the allowed range.
       degreeSlider.SetMinMax(3, 5);
-      degreeSlider.Value1 = 5;
+      degreeSlider.Value1 = ViewModel.Degree;
       degreeSlider.PropertyChanged += (s, e) =>
       {
         if (s is Slider slider)
