@@ -187,7 +187,11 @@ namespace Commands.Commands.FillSrf
             InputPatch = inputPatch;
             if (inputPatch != null)
             {
+                // The analysis narrows the domain choices to the input; the patch keeps the domain
+                // it was made with.
+                var storedDomain = Model.Domain;
                 AnalyzeSelectedBoundaryCurves(true);
+                Model.Domain = storedDomain;
                 Patch = inputPatch.Brep();
             }
             if (mode == RunMode.Interactive)
