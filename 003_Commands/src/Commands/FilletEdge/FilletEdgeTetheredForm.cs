@@ -84,6 +84,7 @@ namespace Commands.Commands.FilletEdge
 
 
             Content = panel;
+            textLabel.Text = radiusControl.Value.ToString("#0.000");
         }
 
         private void TextLabel_MouseWheel(object sender, MouseEventArgs e)
