@@ -196,7 +196,7 @@ namespace Commands.Commands
     void OnReplaceComboTextChanged(object sender, EventArgs args)
     {
       var text = (sender as Eto.Forms.ComboBox)?.Text;
-      if (text?.Length > 0)
+      if (text != null)
       {
         VM.ReplString = text;
       }
