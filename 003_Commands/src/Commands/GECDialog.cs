@@ -292,11 +292,12 @@ namespace Commands.Commands
             };
             conduitToggle.Bind(c => c.IsOn, Model, m => m.CurrentProfile.ConduitVisible, DualBindingMode.OneWay);
             // MouseUp is used instead of a binding because the binding is one-way, so the model's
-            // ConduitVisible is not written from here. When the conduit is turned off, the dots
+            // ConduitVisible is written from here. When the conduit is turned off, the dots
             // are hidden explicitly because they are view UI objects that are not drawn by the
             // conduit.
             conduitToggle.MouseUp += (_, _) =>
             {
+                Model.CurrentProfile.ConduitVisible = conduitToggle.IsOn;
                 Conduit.Enabled = Model.CurrentProfile.ConduitVisible;
                 if (!Conduit.Enabled)
                     foreach (var dot in Model.EvaluationDots)
