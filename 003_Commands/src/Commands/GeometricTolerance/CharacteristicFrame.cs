@@ -31,7 +31,7 @@ namespace Commands.Commands.GeometricTolerance
         /// <returns>The text string with all boxing characters.</returns>
         public override string ToString()
         {
-            return ToString(false);
+            return ToString((bool?)null);
         }
 
         /// <summary>
