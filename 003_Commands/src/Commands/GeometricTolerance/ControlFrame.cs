@@ -61,7 +61,7 @@ namespace Commands.Commands.GeometricTolerance
         /// <returns>The text string with all boxing characters.</returns>
         public override string ToString()
         {
-            return ToString(false);
+            return ToString(null);
         }
 
         /// <summary>
@@ -214,7 +214,7 @@ namespace Commands.Commands.GeometricTolerance
                 }
                 else if (lastParsed < 5 && TertiaryDatum.TryParsePlainText(line))
                 {
-                    lastParsed = i;
+                    lastParsed = 5;
                     ret = true;
                 }
             }
