@@ -568,6 +568,8 @@ namespace Commands.Commands
           if (0 < pts.Count())
           {
             pts.RemoveAt(pts.Count() - 1);
+            if (0 == pts.Count)
+              constrainingPlane = new Plane(Plane.Unset);
           }
         }
         else if (GetResult.Nothing == res)  //Enter and return
