@@ -824,13 +824,10 @@ namespace Commands.Commands.GlobalEdgeContinuity
                 bestScore = avgDist;
                 bestEdge  = edge;
 
-                // The returned parameters are the run's end samples projected onto the matched
-                // edge. The other paths return parameters on curveToMatch instead.
-                edgeCrv.ClosestPoint(samples[bestRunStart], out var s0);
-
-                edgeCrv.ClosestPoint(samples[lastIdx], out var s1);
-                bestStart = s0;
-                bestEnd   = s1;
+                // The returned parameters are the run's end sample parameters on curveToMatch,
+                // as in the other paths.
+                bestStart = paramsT[bestRunStart];
+                bestEnd   = paramsT[lastIdx];
             }
 
             if (bestEdge == null) return;
