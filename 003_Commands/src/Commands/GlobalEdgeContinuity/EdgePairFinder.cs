@@ -285,10 +285,8 @@ internal sealed class EdgePairFinder(EvaluationSettingsProfile settings)
         continue;
       }
 
-      // The stored range is in parameters of the adjacent edge nc, not of curveToMatch.
-      nc.ClosestPoint(edgeSamples[bestRunStart], out double uStart);
-      nc.ClosestPoint(edgeSamples[endIdx], out double uEnd);
-      best = (edge, score, uStart, uEnd);
+      // The stored range is in parameters of curveToMatch, taken from the run's sample parameters.
+      best = (edge, score, divs[bestRunStart], divs[endIdx]);
     }
 
     if (best.Edge is not null)
