@@ -432,11 +432,11 @@ namespace Commands.Commands.GlobalEdgeContinuity
             {
                 if (a.PropertyName.Equals(nameof(ViewModel.DotMode)))
                 {
-                    updateContinuityOption(o, a);
+                    continuityOptions.SelectedIndex = _continuityOptionsList.IndexOf(ViewModel.DotMode);
                 }
                 else if (a.PropertyName.Equals(nameof(ViewModel.labelsOrGraph)))
                 {
-                    updateLabelsOrGraphOption(o, a);
+                    displayOptions.SelectedIndex = _displayOptionsList.IndexOf(ViewModel.labelsOrGraph);
                 }
             };
 
