@@ -1166,11 +1166,11 @@ namespace Commands.Commands.GlobalEdgeContinuity
             if (run != _generation) return false;   // a newer pass supersedes these results
 
             // Numbered from zero here; RefreshData renumbers against the previous dots.
-            AddDots(newResults, 0);
+            var added = AddDots(newResults, 0);
 
             // The requested ids become the tracked set only when the evaluation produced at least
             // one dot; an empty result leaves Guids as it was.
-            if (requested != null && EvaluationDots.Count > 0)
+            if (requested != null && added.Count > 0)
             {
                 // Guids is replaced, not extended, so earlier tracked objects not in requested
                 // fall out of scope.
