@@ -192,7 +192,7 @@ namespace Commands.Commands.GlobalEdgeContinuity
             var d = Newtonsoft.Json.JsonConvert.DeserializeObject<Dictionary<string, EvaluationSettingsProfile>>(json);
             // Guarantees a "Default" entry so the profile list is never empty after loading.
             if (!d.ContainsKey("Default"))
-                d.Add("Default", new EvaluationSettingsProfile());
+                d.Add("Default", Default);
             return d.Values.ToList();
         }
 
