@@ -37,7 +37,7 @@ namespace Commands.Commands.ImportExportSettings
         {
             // If the date cannot be parsed, date keeps its default value and the label shows that
             // instead.
-            TryGetData(backup, out var date);
+            TryGetData(new DirectoryInfo(backup).Name, out var date);
             var icon = new ImageToggleButton
             {
                 Image = (Image)Rhino.Resources.Assets.Rhino.Eto.Icons.TryGet(Rhino.Resources.ResourceIds.RhinoLogoV9Svg, new Size(48, 48), HostUtils.RunningInDarkMode),
@@ -481,9 +481,10 @@ namespace Commands.Commands.ImportExportSettings
                             "Backup directory does not exist.".Localize());
 
                     var success = MigrateDataFromFolder(runMode, ChosenBackUp);
-                    // The chosen backup folder is deleted whether or not the migration succeeded,
+                    // The chosen backup folder is deleted only when the migration succeeded,
                     // so it stops appearing in AvailableBackUps next time.
-                    TransferSettingsUtilities.TryDeleteDirectory(ChosenBackUp, out _);
+                    if (success)
+                        TransferSettingsUtilities.TryDeleteDirectory(ChosenBackUp, out _);
                     return success;
                 }
 
@@ -506,7 +507,11 @@ namespace Commands.Commands.ImportExportSettings
                     return true;
                 }
             }
-            catch { }
+            catch (Exception e)
+            {
+                HostUtils.LogDebugEvent($"MigrationAssistant: migration failed: {e.Message}");
+                return false;
+            }
             finally
             {
                 // Runs on every exit path, including early returns and swallowed exceptions, so
@@ -515,8 +520,7 @@ namespace Commands.Commands.ImportExportSettings
                     if(error.Severity!= TransferSettingsUtilities.CopyErrorSeverity.Unimportant)
                         HostUtils.LogDebugEvent($"{error.Message}");
             }
-            // Reached when an exception was swallowed, or when CurrentSource matched none of the
-            // branches; both report success.
+            // Reached when CurrentSource matched none of the branches, which reports success.
             return true;
         }
         /// <summary>
@@ -651,9 +655,9 @@ namespace Commands.Commands.ImportExportSettings
         public HeadlessBackupDirectoryViewModel() { }
         private static List<string> GetDirectories()
         {
-            // The HashSet drops duplicate display names, which can shift the list out of line with
+            // Every directory yields one display name, keeping the list in line with
             // TrueBackUpDirectories, since CurrentlySelected maps SelectedIndex by position.
-            HashSet<string> dates = new();
+            List<string> dates = new();
             var directories = TransferSettingsUtilities.GetBackUpDirectories(false);
             foreach (var item in directories) 
             {
