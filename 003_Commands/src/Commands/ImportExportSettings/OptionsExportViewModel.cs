@@ -152,7 +152,7 @@ internal abstract class OptionBundle : TreeGridItem, IOptionBundle
     public string Name { get; set; }
     public string Tooltip { get; set; }
 
-    public bool Checked { get; }
+    public bool Checked { get; set; }
 
     public bool ExcludeFromUI { get; set; }
 
@@ -216,7 +216,7 @@ internal class PathOptionBundle : OptionBundle
         for (int i = 0; i < MatchPaths.Count; i++)
         {
             var path = MatchPaths[i];
-            path = path.Replace('/', Path.DirectorySeparatorChar);
+            path = path.Replace("/", Regex.Escape(Path.DirectorySeparatorChar.ToString()));
             path = path.Replace("*.", @"[\s\S]+\.");
             path = path.Replace("*.*", @"[\s\S]+\.[\s\S]+");
             path = path.Replace("**", @"[\s\S]*");
@@ -292,11 +292,9 @@ internal class PathOptionBundle : OptionBundle
             else
                 i++;
 
-            // With the default int.MaxValue limit the child is reset after every match, so the
-            // naming and adding branch only runs once the limit is exceeded.
-            if (child.PathLimt >= child.TruePaths.Count)
-                child = null;
-            else if (child is not null)
+            // The child is named and added on every match, then reset while it holds no more
+            // than its PathLimt paths.
+            if (child is not null)
             {
                 // The child's Name is used as the regex here, and its first capture group replaces
                 // that Name, e.g. "Foo (abc-1)" becomes "Foo" for the plug-in rule.
@@ -310,6 +308,9 @@ internal class PathOptionBundle : OptionBundle
                         Children.Add(child);
                 }
             }
+
+            if (child.PathLimt >= child.TruePaths.Count)
+                child = null;
         }
 
         return;
