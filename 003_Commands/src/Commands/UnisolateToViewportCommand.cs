@@ -29,7 +29,7 @@ namespace Commands.Commands
       switch (get_rc)
       {
         case GetResult.Object:
-          var view_id = go.View().ActiveViewportID;
+          var view_id = (go.View() ?? doc.Views.ActiveView).ActiveViewportID;
 
           for (int i = 0; i < go.ObjectCount; i++)
           {
