@@ -59,7 +59,7 @@ namespace Commands.Commands.LayerStateManager
       bool result = false;
 
       uint uintValue = (uint)value;
-      uint old_value = GetSetting(doc, property, uintValue);
+      uint old_value = GetSetting(doc, property, uint.MaxValue);
 
       SaveSetting(doc, property, uintValue);
 
