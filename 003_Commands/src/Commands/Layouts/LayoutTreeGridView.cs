@@ -621,10 +621,12 @@ namespace Commands.Commands.Layouts
                 var selItems = SelectedItems.ToList();
                 selItems.Add(page);
 
-                var smin = vm.SelectedPageView;
+                var smin = vm.SelectedPageView.ToList();
+                SelectedItem = page;
+                smin.Add(SelectedRow);
                 var sel = new List<int>();
                 // Selects every row from the lowest to the highest selected index, for example
-                // rows 2 to 5 when 2 and 5 are selected. Min and Max throw on an empty selection.
+                // rows 2 to 5 when 2 and 5 are selected. The clicked row is always part of the range.
                 for (int i = smin.Min(); i <= smin.Max(); i++)
                   sel.Add(i);
 
