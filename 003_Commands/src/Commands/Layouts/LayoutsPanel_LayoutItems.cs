@@ -804,7 +804,7 @@ namespace Commands.Commands.Layouts
             if (group != null)
             {
                 Id = group.Id;
-                Expanded = group.IsExpanded;
+                base.Expanded = group.IsExpanded;
                 SetDocumentSerialNumber(group.ModelSerialNumber);
                 SetDisplayName();
                 SetDisplayDescription();
