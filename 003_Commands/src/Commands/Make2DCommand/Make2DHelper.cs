@@ -341,10 +341,8 @@ namespace Commands.Commands.Make2DCommand
               continue;
             }
 
-            // Without clipping plane objects, geometry pieces of blocks are dropped; only their
-            // annotations and dots are kept.
-            if (m_cp_objects == null)
-              continue;
+            // Without clipping plane objects, geometry pieces of blocks get an empty participation
+            // list, like top-level objects.
 
             // SubD pieces are converted to Brep form for the hidden line computation.
             if (exploded[i].ObjectType == Rhino.DocObjects.ObjectType.SubD)
@@ -681,7 +679,7 @@ namespace Commands.Commands.Make2DCommand
       // With bottom-left placement the box minimum lands on the base point; otherwise the drawing
       // origin does.
       if (placement == JustificationStyle.BottomLeft)
-        translateVector -= new Vector2d(box.Min.X, box.Min.Y);
+        translateVector -= scaleFactor * new Vector2d(box.Min.X, box.Min.Y);
       Transform translate = Rhino.Geometry.Transform.Translation(new Vector3d(translateVector.X, translateVector.Y, 0));
 
       Transform sc = Rhino.Geometry.Transform.Scale(Point3d.Origin, scaleFactor);

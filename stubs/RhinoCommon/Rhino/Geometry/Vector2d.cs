@@ -13,6 +13,7 @@ namespace Rhino.Geometry
     public double Length => Math.Sqrt(X * X + Y * Y);
     public bool Unitize() { double l = Length; if (l <= 0) return false; X /= l; Y /= l; return true; }
     public static Vector2d operator *(Vector2d v, double t) { return new Vector2d(v.X * t, v.Y * t); }
+    public static Vector2d operator *(double t, Vector2d v) { return v * t; }
     public static Vector2d operator /(Vector2d v, double t) { return new Vector2d(v.X / t, v.Y / t); }
     public static double operator *(Vector2d a, Vector2d b) { return a.X * b.X + a.Y * b.Y; }
     public static Vector2d operator +(Vector2d a, Vector2d b) { return new Vector2d(a.X + b.X, a.Y + b.Y); }
