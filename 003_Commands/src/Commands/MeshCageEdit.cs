@@ -102,11 +102,8 @@ namespace Commands.Commands
         spaceMorph.Tolerance = tol;
         spaceMorph.PreserveStructure = bPreserveStructure;
 
-      // History is written before any result is added, because each added object takes this
-      // record.
-      HistoryRecord history = new HistoryRecord(this, HISTORY_VERSION);
-      WriteHistory(history, captiveObjRefs, go.Object(0),
-        go2.Object(0), bPreserveStructure);
+      System.Collections.Generic.List<GeometryBase> morphed = new System.Collections.Generic.List<GeometryBase>();
+      System.Collections.Generic.List<ObjRef> morphedRefs = new System.Collections.Generic.List<ObjRef>();
 
       for (int i = 0; i < captiveObjRefs.Length; i++)
       {
@@ -123,8 +120,20 @@ namespace Commands.Commands
         // added.
         if(spaceMorph.Morph(geo))
         {
-          doc.Objects.Add(geo, null, history, false);
+          morphed.Add(geo);
+          morphedRefs.Add(captiveObjRefs[i]);
         }
+      }
+
+      // History is written before any result is added, because each added object takes this
+      // record.
+      HistoryRecord history = new HistoryRecord(this, HISTORY_VERSION);
+      WriteHistory(history, morphedRefs.ToArray(), go.Object(0),
+        go2.Object(0), bPreserveStructure);
+
+      foreach (GeometryBase morphedGeo in morphed)
+      {
+        doc.Objects.Add(morphedGeo, null, history, false);
       }
       doc.Views.Redraw();
       return Result.Success;
