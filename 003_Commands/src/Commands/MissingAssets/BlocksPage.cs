@@ -25,8 +25,8 @@ namespace Commands.Commands.MissingAssets
   public class BlocksPage : MissingAssetsPage
   {
     /// <summary>
-    /// Set by OnEscapeKeyPressed and checked between items in bulk replace. Nothing shown resets
-    /// it, so once set, later bulk replaces stop at once.
+    /// Set by OnEscapeKeyPressed and checked between items in bulk replace. It is cleared when a
+    /// bulk replace begins.
     /// </summary>
     private bool m_keyEscapePressed;
 
@@ -153,6 +153,8 @@ namespace Commands.Commands.MissingAssets
       if (DialogResult.Ok != result || !Directory.Exists(fileDialog.Directory))
         return false;
 
+      m_keyEscapePressed = false;
+
       using (var undo = new RhinoDocUndoRecord(doc, Localization.LocalizeString("Replace block definition(s)", 3310)))
       {
         foreach (var element in treeItems)
@@ -177,7 +179,12 @@ namespace Commands.Commands.MissingAssets
                 if (!string.IsNullOrEmpty(source_archive))
                 {
                   // Search source archive in the sub-directories of given directory
-                  var files = Directory.GetFiles(fileDialog.Directory, source_archive, SearchOption.AllDirectories);
+                  string[] files;
+                  try
+                  {
+                    files = Directory.GetFiles(fileDialog.Directory, source_archive, SearchOption.AllDirectories);
+                  }
+                  catch (Exception) { continue; }
 
                   // Relinked definitions are counted only when ModifySourceArchive reports
                   // success.
