@@ -49,6 +49,7 @@ namespace Commands.Commands.MoveUvn
         // Only these owner types are updated; grips whose owners have any other type are dropped
         // by the Clear below without an update.
         if (rootObj.ObjectType == ObjectType.Brep ||
+            rootObj.ObjectType == ObjectType.Surface ||
             rootObj.ObjectType == ObjectType.Mesh ||
             rootObj.ObjectType == ObjectType.Curve ||
             rootObj.ObjectType == ObjectType.MorphControl ||
