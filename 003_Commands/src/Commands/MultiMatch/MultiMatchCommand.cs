@@ -160,7 +160,20 @@ namespace Commands.Commands.MultiMatch
             // Nothing is replaced if no edge produced a result, even when the user accepted.
             if (cmdResult == Result.Success && previewSurface != null)
             {
-                if (inputObjRef.Brep() != null)
+                var pickedFace = inputObjRef.Face();
+                if (inputObjRef.Brep() != null && pickedFace != null && inputObjRef.Brep().Faces.Count > 1)
+                {
+                    // Only the picked face gets the new surface; the other faces of the
+                    // polysurface stay as they are.
+                    var brepCopy = inputObjRef.Brep().DuplicateBrep();
+                    var srfIndex = brepCopy.AddSurface(previewSurface);
+                    var newFace = brepCopy.Faces[pickedFace.FaceIndex];
+                    newFace.ChangeSurface(srfIndex);
+                    newFace.RebuildEdges(doc.ModelAbsoluteTolerance, true, true);
+                    brepCopy.Compact();
+                    doc.Objects.Replace(inputObjRef, brepCopy);
+                }
+                else if (inputObjRef.Brep() != null)
                 {
                     var brepFromSrf = Brep.CreateFromSurface(previewSurface);
                     // The new face takes the orientation of the source's first face so normals

@@ -161,6 +161,30 @@ namespace Rhino.Geometry
       return true;
     }
     /// <summary>
+    /// The edges are the sides of the face's polygon: each corner moves onto the face's surface (set with
+    /// ChangeSurface) at its parameters in the face's plane, in every face that holds it; a corner that another
+    /// face holds too moves only when shared edges are rebuilt, and none moves unless vertices are rebuilt.
+    /// </summary>
+    public bool RebuildEdges(double tolerance, bool rebuildSharedEdges, bool rebuildVertices)
+    {
+      if (!m_brep.m_face_surfaces.TryGetValue(m_index, out var surface)) return true;
+      if (!rebuildVertices) return true;
+      var p = FacePlane;
+      var loop = Loop;
+      var moved = loop.Select(q => { p.ClosestParameter(q, out double s, out double t); return surface.PointAt(s, t); }).ToList();
+      for (int i = 0; i < moved.Count; i++)
+      {
+        var corner = loop[i];
+        if (corner.DistanceTo(moved[i]) <= tolerance) continue;
+        bool shared = m_brep.m_faces.Where((f, k) => k != m_index).Any(f => f.Any(q => q.EpsilonEquals(corner, 1e-9)));
+        if (shared && !rebuildSharedEdges) continue;
+        foreach (var f in m_brep.m_faces)
+          for (int j = 0; j < f.Count; j++)
+            if (f[j].EpsilonEquals(corner, 1e-9)) f[j] = moved[i];
+      }
+      return true;
+    }
+    /// <summary>
     /// A brep of the face's surface refit so the edge (a trimmed edge running across the surface) becomes
     /// its side, with the degree and the added knots (0 to 1 along the edge); cut into Bezier faces when
     /// asked. Null with the reason when the edge cannot be refit.
