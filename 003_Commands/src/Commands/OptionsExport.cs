@@ -56,7 +56,12 @@ public sealed class OptionsExportCommand : Command
 			command.AcceptString(true);
 			command.AcceptEnterWhenDone(true);
 			command.SetCommandPrompt(Localization.LocalizeCommandOptionName("Filepath", 3152));
-			while (command.GetLiteralString() is not GetResult.String) ;
+			GetResult result;
+			while ((result = command.GetLiteralString()) is not (GetResult.String or GetResult.Nothing or GetResult.Cancel)) ;
+			if (result is not GetResult.String)
+			{
+				return Result.Cancel;
+			}
 			vm.PreviousFilePath = command.StringResult();
 		}
 
