@@ -981,7 +981,7 @@ namespace Commands.Commands.Patch
     internal IEnumerable<ObjRefContinuity> InternalCurveConstraints => InternalConstraints.Intersect(CurveConstraints);
 
     internal IEnumerable<ObjRefContinuity> BoundaryCurveConstraints
-        => Model.ConstraintObjectRefs.Where(c => c.Continuity != PatchContinuity.Internal);
+        => CurveConstraints.Where(c => c.Continuity != PatchContinuity.Internal);
     public bool HasConstraints => Constraints.Count > 0;
 
 
@@ -1052,7 +1052,7 @@ namespace Commands.Commands.Patch
           return;
         }
 
-        if (Brep.CheckVariationalCurveConstraints(constraints, Tol, ATol, CTol, 1.0 / FlatRadius,
+        if (Brep.CheckVariationalCurveConstraints(constraints, Tol, RhinoMath.ToRadians(ATol), CTol, 1.0 / FlatRadius,
           Domain == RhinoVariationalDomain.Untrimmed,
           out IList<TextDot> G0Warnings, out IList<TextDot> G1Warnings, out IList<TextDot> G2Warnings))
         {
