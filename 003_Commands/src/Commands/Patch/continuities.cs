@@ -277,13 +277,16 @@ class GButton : UserInterfaceIcon, INotifyPropertyChanged
   private bool _trackPointSet = false;
 
   /// <summary>
-  /// None has no case here, so the badge keeps its previous icon for that level.
+  /// Sets the badge icon that matches the given continuity level.
   /// </summary>
   internal void UpdateSvg(PatchContinuity itemContinuity)
   {
 
     switch (itemContinuity)
     {
+      case PatchContinuity.None:
+        SetSvg(continuities.continuity_none_svg);
+        break;
       case PatchContinuity.Internal:
         SetSvg(continuities.continuity_Internal_svg);
         break;
