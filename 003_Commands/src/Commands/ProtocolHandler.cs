@@ -74,7 +74,7 @@ namespace Commands.Commands
             var rhinoDownloadsPath = GetDownloadsFolder();
 
             // get the filename from the url, and create the full download path for the file
-            var filename = Path.GetFileName(url);
+            var filename = Path.GetFileName(new Uri(url).LocalPath);
             var fullDownloadsDirectory = Path.Combine(rhinoDownloadsPath, "Rhino");
             Directory.CreateDirectory(fullDownloadsDirectory); // ensure the target directory exists
             var downloadPath = Path.Combine(fullDownloadsDirectory, filename);
