@@ -261,6 +261,7 @@ namespace Commands.Commands
         var ret = new ComponentSelection();
         foreach(var kvp in this)
         {
+          ret.GetList(kvp.Key);
           foreach(var ci in kvp.Value)
           {
             ret.Add(kvp.Key, ci);
