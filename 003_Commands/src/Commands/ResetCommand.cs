@@ -220,10 +220,10 @@ namespace Commands.Commands
             }
           }
 
-          // The count is reset at the start of this method, but only ExcludeFile and
-          // ExcludeDirectory raise it, and this method calls neither, so the count here is always
-          // 0 and the root settings directory is deleted.
-          if (_directoriesExcluded + _filesExcluded < 1) // no excluded files and directories means that everything was moved and root directory can be deleted
+          // The count is reset at the start of this method and raised by ExcludeFile and
+          // ExcludeDirectory while the settings are moved to the backup, so the root settings
+          // directory is deleted only when the move succeeded and nothing was kept.
+          if (!string.IsNullOrEmpty(backupDir) && MoveDirectoryContent(RootSettingsDirectory, backupDir) && _directoriesExcluded + _filesExcluded < 1) // no excluded files and directories means that everything was moved and root directory can be deleted
             DeleteDirectory(RootSettingsDirectory);
         }
         catch (Exception ex)
@@ -364,7 +364,7 @@ namespace Commands.Commands
             {
               // Excluded files are copied rather than moved, so the license data stays in place,
               // while the backup still holds a copy.
-              File.Copy(file, Path.Combine(destination, Path.GetFileName(file)));
+              File.Copy(file, Path.Combine(destination, Path.GetFileName(file)), true);
             }
             else
             {
@@ -412,7 +412,7 @@ namespace Commands.Commands
           foreach (var file in files)
           {
             // Copy files to destination
-            File.Copy(file, Path.Combine(destination, Path.GetFileName(file)));
+            File.Copy(file, Path.Combine(destination, Path.GetFileName(file)), true);
           }
           var directories = Directory.GetDirectories(dir);
           foreach (var subDir in directories)
@@ -467,6 +467,7 @@ namespace Commands.Commands
         try
         {
           var destination = Path.Combine(destinationDirectory, Path.GetFileName(source));
+          File.Delete(destination);
           File.Move(source, destination);
         }
         catch (Exception ex)
