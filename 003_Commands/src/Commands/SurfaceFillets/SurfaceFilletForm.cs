@@ -466,6 +466,7 @@ namespace Commands.Commands.SurfaceFillets
       {
         _continueCheck.Enabled = true;
       }
+      EnableControls();
     }
 
     public void OnBlendDegreeChanged(object sender, EventArgs e)
