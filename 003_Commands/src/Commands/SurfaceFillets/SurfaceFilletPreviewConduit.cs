@@ -106,11 +106,16 @@ namespace Commands.Commands.SurfaceFillets
     }
 
     /// <summary>
-    /// DrawForeground reads PreviewFillets without a null check, unlike GetPreviewBreps.
+    /// DrawForeground draws nothing extra until PreviewFillets exists, like GetPreviewBreps.
     /// </summary>
     protected override void DrawForeground(DrawEventArgs e)
     {
       base.DrawForeground(e);
+
+      if (null == m_command.PreviewFillets)
+      {
+        return;
+      }
 
       // highlight the edge isocurves of single-face fillets in the feedback color when the blend type is deformable
       foreach (var brep in m_command.PreviewFillets)
