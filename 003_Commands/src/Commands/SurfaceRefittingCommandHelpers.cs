@@ -1921,7 +1921,7 @@ namespace Commands.Commands
           }
         }
 
-        if (null == curve)
+        if (null == curve || rc == Rhino.Input.GetResult.Object)
         {
           if (rc != Rhino.Input.GetResult.Object || go_curve.ObjectCount != 1)
           {
