@@ -47,7 +47,7 @@ namespace Commands.Commands.TabPanels
                         if (optionDict.Values.Contains(isStableOption))
                             continue;
                         // Add stable as a toggle
-                        var toggle = new OptionToggle(currentEditorFeatures.HasFlag(SvgEditorFeatures.Stable), "Stable", "Experimental");
+                        var toggle = new OptionToggle(currentEditorFeatures.HasFlag(SvgEditorFeatures.Stable), "Experimental", "Stable");
                         var index = get.AddOptionToggle("EditorStyle", ref toggle);
                         optionDict.Add(index, isStableOption);
                     }
