@@ -768,7 +768,7 @@ namespace Commands.Commands.TestCommands
                 int index = doc.HatchPatterns.Add(hatch);
                 // A rejected add is treated as a name clash, and the document pattern with that
                 // name is replaced.
-                if (index < -1)
+                if (index < 0)
                 {
                     // The hatch already exists in the document. Need to replace it.
                     var existing_hatch = doc.HatchPatterns.FindName(hatch.Name);
