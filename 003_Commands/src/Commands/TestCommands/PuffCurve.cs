@@ -347,7 +347,7 @@ namespace Commands.Commands.TestCommands
 
             var byCurveMeshes = new Mesh[breps.Length];
 
-            BoundingBox bbox = new BoundingBox();
+            BoundingBox bbox = BoundingBox.Empty;
             for (int i = 0; i < breps.Length; i++)
             {
                 var bb = breps[i].GetBoundingBox(false);
@@ -441,6 +441,10 @@ namespace Commands.Commands.TestCommands
                         }
                     });
 
+                    // A mesh with no interior vertices has nothing to puff and is left as null.
+                    if (heights.Max() <= 0)
+                        continue;
+
                     Point3d[] pts = new Point3d[planarMesh.Vertices.Count];
                     double[] newHeights = new double[planarMesh.Vertices.Count];
 
@@ -477,9 +481,8 @@ namespace Commands.Commands.TestCommands
                         });
                     }
 
-                    // The tallest vertex is normalised to exactly the requested height. If every
-                    // value is 0, for example a mesh with no interior vertices, this divides by
-                    // zero.
+                    // The tallest vertex is normalised to exactly the requested height. Meshes
+                    // with no interior vertices were skipped above, so the maximum is positive.
                     double heightMultiplier = height / newHeights.Max();
 
                     for (int j = 0; j < planarMesh.Vertices.Count; j++)
