@@ -45,8 +45,9 @@ namespace Commands.Commands.TestCommands
         getString.AcceptString(true);
         getString.AcceptEnterWhenDone(true);
         getString.SetCommandPrompt("Filepath");
-        while ((getString.GetLiteralString()) != Rhino.Input.GetResult.String)
+        if ((getString.GetLiteralString()) != Rhino.Input.GetResult.String)
         {
+          return Result.Cancel;
         }
         vm.PreviousFilePath = getString.StringResult();
       }
@@ -516,8 +517,8 @@ namespace Commands.Commands.TestCommands
           string path = MatchPaths[ii];
 
           // Patterns are written with '/' and converted to the platform separator before matching.
-          // On Windows this turns them into backslashes, which the regex then reads as escapes.
-          path = path.Replace('/', Path.DirectorySeparatorChar);
+          // The separator is escaped, so on Windows the regex reads it as a literal backslash.
+          path = path.Replace("/", Regex.Escape(Path.DirectorySeparatorChar.ToString()));
 
           path = path.Replace("*.", @"[\s\S]+\.");
           // The "*." rule runs first, so the "*.*" rule below can only see text that "*." has not
@@ -593,14 +594,10 @@ namespace Commands.Commands.TestCommands
             ii++;
           }
 
-          // After each match, the child is either closed off so that a fresh child collects the
-          // next match, or it is named from the first regex group of its own Name applied to the
-          // entry's last path segment. A child is added to Children only when that group exists.
-          if (child.PathLimt >= child.TruePaths.Count)
-          {
-            child = null;
-            continue;
-          }
+          // After each match, the child is named from the first regex group of its own Name
+          // applied to the entry's last path segment. A child is added to Children only when that
+          // group exists. It is then closed off while it holds no more than its PathLimt entries,
+          // so that a fresh child collects the next match.
           string name = entry.Split(Path.DirectorySeparatorChar).LastOrDefault();
           if (name == null)
             name = string.Empty;
@@ -614,6 +611,11 @@ namespace Commands.Commands.TestCommands
             child.Name = match.Groups[1].Value;
             if (!Children.Contains(child))
               Children.Add(child);
+          }
+          if (child.PathLimt >= child.TruePaths.Count)
+          {
+            child = null;
+            continue;
           }
         }
       }
