@@ -53,6 +53,8 @@ namespace Commands.Commands.TestCommands
         // Repeats the prompt until the user stops picking options, so several toggles can change
         // before anything is applied.
         while (go_purge.Get() == GetResult.Option) { }
+        if (go_purge.Result() == GetResult.Cancel)
+          return Rhino.Commands.Result.Cancel;
         foreach (var rhino_object in rhino_objects)
         {
           var plane_object = rhino_object.Object() as ClippingPlaneObject;
@@ -80,7 +82,7 @@ namespace Commands.Commands.TestCommands
         }
       }
 
-      // The toggles are saved even if the user cancels the purge prompt.
+      // The toggles are saved once the purge prompt has been accepted.
       Settings.SetBool("Sections", toggle_sections.CurrentValue);
       Settings.SetBool("Views", toggle_views.CurrentValue);
 
