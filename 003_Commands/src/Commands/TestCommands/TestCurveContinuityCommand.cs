@@ -776,12 +776,22 @@ namespace Commands.Commands.TestCommands
             continue;
           // Ids whose object is gone or is no longer a curve are dropped from the tracked list
           // below.
-          var curve = TryBuildLiveCurve(obj) ?? obj.Geometry as Curve;
+          var liveCurve = TryBuildLiveCurve(obj);
+          var curve = liveCurve ?? obj.Geometry as Curve;
           if (curve == null)
             continue;
           validIds.Add(id);
 
           var segments = curve.DuplicateSegments();
+          // A live curve is one NURBS curve, so it is cut back into the polycurve's segment
+          // domains to keep its interior joints.
+          if (liveCurve != null && obj.Geometry is PolyCurve polyCurve && polyCurve.SegmentCount > 1)
+          {
+            var liveSegments = Enumerable.Range(0, polyCurve.SegmentCount)
+              .Select(i => liveCurve.Trim(polyCurve.SegmentDomain(i))).ToArray();
+            if (liveSegments.All(s => s != null))
+              segments = liveSegments;
+          }
           // A curve with no segment list is treated as one segment, so every owner has at least
           // one segment.
           if (segments.Length == 0)

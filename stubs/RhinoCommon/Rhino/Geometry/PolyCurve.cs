@@ -12,6 +12,8 @@ namespace Rhino.Geometry
     public PolyCurve() { }
     public int SegmentCount => m_segments.Count;
     public Curve SegmentCurve(int index) { return m_segments[index]; }
+    /// <summary>The poly curve parameters segment i spans: [i, i+1].</summary>
+    public Interval SegmentDomain(int segmentIndex) { return new Interval(segmentIndex, segmentIndex + 1); }
     public override Interval Domain { get { return new Interval(0, m_segments.Count); } set { } }
     /// <summary>Puts the segments of nested poly curves in place of them; true when there was nesting.</summary>
     public bool RemoveNesting()
