@@ -430,7 +430,8 @@ namespace Commands.Commands.TestCommands
       /// <summary>
       /// Each stored string is parsed twice on purpose: one object goes into the backup and the
       /// other into the editable list, so the two never share state. The Default theme added in the
-      /// constructor stays first, and a stored theme named "Default" is not added again.
+      /// constructor stays first, and a stored theme named "Default" has its pairs copied into it
+      /// instead of being added again.
       /// </summary>
       internal void InitData()
       {
@@ -451,6 +452,12 @@ namespace Commands.Commands.TestCommands
           }
           
           AddBackup(backup);
+          var existing = Themes.FirstOrDefault(t => t.Equals(theme));
+          if (existing != null)
+          {
+            existing.Pairs.Remove(new RhinoSvgPair("-", "-"));
+            foreach (var pair in theme.Pairs) existing.AddPair(pair.Find, pair.Replace);
+          }
           AddTheme(theme);
         }
 
@@ -578,7 +585,7 @@ namespace Commands.Commands.TestCommands
         {
           var dialog = new OpenFileDialog()
           {
-            Filter = ".rhthm",
+            Filter = "Rhino Theme File (*.rhthm)|*.rhthm",
             DefaultExt = ".rhthm",
             InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Desktop),
             MultiSelect = false,
