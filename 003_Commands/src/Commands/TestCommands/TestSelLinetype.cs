@@ -38,25 +38,25 @@ namespace Commands.Commands.TestCommands
         return gs.CommandResult();
 
       LinetypeName = gs.StringResult();
-      // "Continuous" matches the exact case only and maps to index -1, skipping the lookup.
-      if (LinetypeName == "Continuous")
+      // "Continuous" matches in any case and maps to index -1, skipping the lookup.
+      if (string.Equals(LinetypeName, "Continuous", System.StringComparison.OrdinalIgnoreCase))
       {
         LinetypeIndex = -1;
         return base.RunCommand(doc, mode);
       }
 
 
-      // Names are compared without regard to case. If nothing matches, LinetypeIndex keeps its
-      // value from an earlier run.
+      // Names are compared without regard to case. If nothing matches, the command ends
+      // without selecting anything.
       foreach (Linetype lt in doc.Linetypes)
       {
         if (lt != null && !lt.IsDeleted && lt.Name.ToLowerInvariant() == LinetypeName.ToLowerInvariant())
         {
           LinetypeIndex = lt.Index;
-          break;
+          return base.RunCommand(doc, mode);
         }
       }
-      return base.RunCommand(doc, mode);
+      return Result.Nothing;
     }
 
     protected override bool SelFilter(RhinoObject ro)
