@@ -86,7 +86,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private Result RunInteractive(RhinoDoc doc)
     {
-      // Set on mouse-up and cleared after the selection handler runs, so a Checked value set in
+      // Set on mouse-up and cleared when the selection handler starts, so a Checked value set in
       // code does not push back into the rows.
       bool is_clicking = false;
       LineTypeGridView lt_gv = new LineTypeGridView(doc);
@@ -125,6 +125,7 @@ namespace Commands.Commands.TestCommands
       lt_gv.AllowMultipleSelection = true;
       lt_gv.SelectedItemsChanged += (sender, args) =>
       {
+        is_clicking = false;
         var selected_items = lt_gv.SelectedRows.ToList();
         chk_units.Enabled = selected_items.Any();
         if (!selected_items.Any())
