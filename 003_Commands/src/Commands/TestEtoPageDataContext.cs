@@ -89,7 +89,7 @@ namespace Commands.Commands
                 var label = new Label();
                 // The binding follows the DataContext, so it picks up each new view model set from
                 // the dropdown.
-                label.TextBinding.BindDataContext<BottomViewModel>(m => m.Text, DualBindingMode.OneWayToSource);
+                label.TextBinding.BindDataContext<BottomViewModel>(m => m.Text, DualBindingMode.OneWay);
 
                 Content = label;
             }
