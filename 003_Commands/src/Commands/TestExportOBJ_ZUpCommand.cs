@@ -32,6 +32,8 @@ namespace Commands.Commands
             GetResult rc = GetResult.Option;
             while (GetResult.Option == rc)
                 rc = go.GetMultiple(1, 0);
+            if (GetResult.Object != rc)
+                return go.CommandResult();
 
             Eto.Forms.SaveFileDialog fileWorker = new Eto.Forms.SaveFileDialog();
             fileWorker.FileName = "test.obj";
