@@ -18,6 +18,8 @@ namespace Commands.Commands
             // Only breps can be picked.
             GetObject go = new GetObject { GeometryFilter = Rhino.DocObjects.ObjectType.Brep };
             go.Get();
+            if (go.CommandResult() != Result.Success)
+                return go.CommandResult();
             Brep brep = go.Object(0).Brep();
             if (null == brep)
                 return Result.Failure;
