@@ -18,6 +18,8 @@ namespace Commands.Commands
             // Only meshes can be picked.
             GetObject go = new GetObject { GeometryFilter = Rhino.DocObjects.ObjectType.Mesh };
             go.Get();
+            if (go.CommandResult() != Result.Success)
+                return go.CommandResult();
 
             Mesh mesh = go.Object(0).Mesh();
             if (null == mesh)
