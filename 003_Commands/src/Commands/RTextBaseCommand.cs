@@ -555,10 +555,12 @@ namespace Commands.Commands
             {
                 xform = Transform.Identity;
                 Get();
-                CalculateTransform(View().ActiveViewport, Point());
                 Result rc = CommandResult();
                 if (rc == Rhino.Commands.Result.Success)
+                {
+                    CalculateTransform(View().ActiveViewport, Point());
                     xform = m_xform;
+                }
                 return rc;
             }
         }

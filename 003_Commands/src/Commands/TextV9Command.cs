@@ -536,10 +536,12 @@ namespace Commands.Commands
         xform = Transform.Identity;
 
         Get();
-        CalculateTransform(View().ActiveViewport, Point());
         Rhino.Commands.Result rc = CommandResult();
         if (rc == Rhino.Commands.Result.Success)
+        {
+          CalculateTransform(View().ActiveViewport, Point());
           xform = m_xform;
+        }
         return rc;
       }
     }
