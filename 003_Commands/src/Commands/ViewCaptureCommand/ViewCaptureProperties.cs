@@ -11,7 +11,7 @@ namespace Commands.Commands.ViewCaptureCommand
   /// <summary>
   /// The capture settings the view capture panel and the command options edit: the view, the size
   /// in a unit with its dpi or pixel scale, and the drawing options. Sizes in inches, millimeters
-  /// and centimeters turn into pixels with the dpi (25 mm and 2.5 cm to the inch, as the command
+  /// and centimeters turn into pixels with the dpi (25.4 mm and 2.54 cm to the inch, as the command
   /// sizes them from the viewport).
   /// </summary>
   class ViewCaptureProperties : ViewModel
@@ -325,8 +325,8 @@ namespace Commands.Commands.ViewCaptureCommand
       switch (Unit)
       {
         case SizeUnit.Inches: return (int)Math.Round(value * Dpi);
-        case SizeUnit.Millimeters: return (int)Math.Round(value / 25 * Dpi);
-        case SizeUnit.Centimeters: return (int)Math.Round(value / 2.5 * Dpi);
+        case SizeUnit.Millimeters: return (int)Math.Round(value / 25.4 * Dpi);
+        case SizeUnit.Centimeters: return (int)Math.Round(value / 2.54 * Dpi);
         default: return (int)Math.Round(value * ResolutionScale);
       }
     }
@@ -336,8 +336,8 @@ namespace Commands.Commands.ViewCaptureCommand
       switch (Unit)
       {
         case SizeUnit.Inches: return Dpi > 0 ? pixels / Dpi : m_width;
-        case SizeUnit.Millimeters: return Dpi > 0 ? 25 * pixels / Dpi : m_width;
-        case SizeUnit.Centimeters: return Dpi > 0 ? 2.5 * pixels / Dpi : m_width;
+        case SizeUnit.Millimeters: return Dpi > 0 ? 25.4 * pixels / Dpi : m_width;
+        case SizeUnit.Centimeters: return Dpi > 0 ? 2.54 * pixels / Dpi : m_width;
         default: return ResolutionScale > 0 ? pixels / ResolutionScale : pixels;
       }
     }

@@ -98,18 +98,18 @@ namespace Commands.Commands.ViewCaptureCommand
             case SizeUnit.Millimeters:
               if (model.Dpi > 0)
               {
-                // Millimeters use a factor of 25 per inch, e.g. 960 px at 96 dpi gives 250 mm.
-                model.Height = 25 * (view.MainViewport.Size.Height / model.Dpi);
-                model.Width = 25 * (view.MainViewport.Size.Width / model.Dpi);
+                // Millimeters use a factor of 25.4 per inch, e.g. 960 px at 96 dpi gives 254 mm.
+                model.Height = 25.4 * (view.MainViewport.Size.Height / model.Dpi);
+                model.Width = 25.4 * (view.MainViewport.Size.Width / model.Dpi);
               }
 
               break;
             case SizeUnit.Centimeters:
               if (model.Dpi > 0)
               {
-                // Centimeters use 2.5 per inch, e.g. 960 px at 96 dpi gives 25 cm.
-                model.Height = 2.5 * (view.MainViewport.Size.Height / model.Dpi);
-                model.Width = 2.5 * (view.MainViewport.Size.Width / model.Dpi);
+                // Centimeters use 2.54 per inch, e.g. 960 px at 96 dpi gives 25.4 cm.
+                model.Height = 2.54 * (view.MainViewport.Size.Height / model.Dpi);
+                model.Width = 2.54 * (view.MainViewport.Size.Width / model.Dpi);
               }
 
               break;
