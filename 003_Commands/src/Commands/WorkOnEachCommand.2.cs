@@ -218,6 +218,9 @@ namespace Commands.Commands
           m_holder.Generator.UpdateTracking(m_entities);
         }
 
+        if (geometry_result == GetResult.Cancel)
+          return Result.Cancel;
+
         // Anchors are computed only once the selection is final. With AnyBoundingBoxPoint this may
         // still ask for a point.
         Result finalUpdateResult = UpdateAnchors(doc, ref offset);
@@ -2031,11 +2034,10 @@ namespace Commands.Commands
           {
             m_slider.MouseDoubleClicked -= OnMouseDoubleClick;
             m_slider.Drawing -= OnDraw;
-            // m_registered is cleared here, so the grip check below reads it as false.
+            // m_registered stays set here, so the grip check below still reads it as true.
             if (m_registered)
             {
               m_slider.Unregister();
-              m_registered = false;
             }
             m_slider.Dispose();
           }
@@ -2049,6 +2051,7 @@ namespace Commands.Commands
             if (m_registered)
             {
               m_grip.Unregister();
+              m_registered = false;
             }
           }
         }
