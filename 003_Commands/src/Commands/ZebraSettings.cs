@@ -26,5 +26,8 @@ static internal class ZebraSettings
         Guid id = VisualAnalysisMode.RhinoZebraStripeAnalysisModeId;
         VisualAnalysisMode zebra = VisualAnalysisMode.Find(id);
         zebra.EnableUserInterface(enabled);
+        foreach (var obj in RhinoDoc.ActiveDoc.Objects)
+            obj.EnableVisualAnalysisMode(zebra, enabled);
+        RhinoDoc.ActiveDoc.Views.Redraw();
     }
 }
