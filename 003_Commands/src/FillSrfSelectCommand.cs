@@ -172,11 +172,14 @@ public class FillSrfSelectCommand : Rhino.Commands.Command
                 {
                     // Always revert when pressing Escape or right click to cancel.
                     foreach (var item in Collection)
-                        item.GButton.Enabled = false;
+                        if (!initial.Contains(item))
+                            item.GButton.Enabled = false;
 
                     // Buttons of the discarded items are disabled first so they stop drawing.
                     Collection.Clear();
                     Collection.AddRange(initial);
+                    foreach (var item in Collection)
+                        item.GButton.Enabled = true;
                     result = Result.Cancel;
                     break;
                 }
