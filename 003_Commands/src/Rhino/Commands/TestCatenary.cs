@@ -51,8 +51,8 @@ namespace Rhino.Commands
             doc.Objects.AddPoint(apex);
             RhinoApp.WriteLine($"Apex at {apex}, param {param}, length {length}, max deflection {maxDeflection}");
 
-            // The apex is given at the origin, 10 units below the endpoints.
-            curve = Curve.CreateCatenaryCurveFromApex(start, end, vertical, new Point3d(0, 0, 0), useEqualLengths, stencilDivisionCount, out apex,
+            // The apex is given midway between the endpoints, 10 units below them.
+            curve = Curve.CreateCatenaryCurveFromApex(start, end, vertical, new Point3d(5, 0, 0), useEqualLengths, stencilDivisionCount, out apex,
                 out param, out length, out maxDeflection);
             if (curve == null) return Result.Failure;
             doc.Objects.AddCurve(curve);
