@@ -59,11 +59,11 @@ namespace Commands.Commands
         {
           "~?" => ".*\\?.*",
           "~*" => ".*\\*.*",
-          _ => "^" + Key.Replace("~?", "\uE001")
+          _ => "^" + Regex.Escape(Key.Replace("~?", "\uE001")
                  .Replace("~*", "\uE002")
-                 .Replace("~", "")
-                 .Replace("*", ".*")
-                 .Replace("?", ".")
+                 .Replace("~", ""))
+                 .Replace("\\*", ".*")
+                 .Replace("\\?", ".")
                  .Replace("\uE001", "\\?")
                  .Replace("\uE002", "\\*") + "$",
         };

@@ -65,11 +65,11 @@ namespace Commands.Commands
       {
         "~?" => ".*\\?.*",
         "~*" => ".*\\*.*",
-        _ => "^" + pattern.Replace("~?", "\uE001")
+        _ => "^" + Regex.Escape(pattern.Replace("~?", "\uE001")
                 .Replace("~*", "\uE002")
-                .Replace("~", "")
-                .Replace("*", ".*")
-                .Replace("?", ".")
+                .Replace("~", ""))
+                .Replace("\\*", ".*")
+                .Replace("\\?", ".")
                 .Replace("\uE001", "\\?")
                 .Replace("\uE002", "\\*") + "$",
       };

@@ -55,11 +55,11 @@ namespace Commands.Commands
       {
         "~?" => ".*\\?.*",
         "~*" => ".*\\*.*",
-        _ => "^" + Value.Replace("~?", "\uE001")
+        _ => "^" + Regex.Escape(Value.Replace("~?", "\uE001")
                          .Replace("~*", "\uE002")
-                         .Replace("~", "")
-                         .Replace("*", ".*")
-                         .Replace("?", ".")
+                         .Replace("~", ""))
+                         .Replace("\\*", ".*")
+                         .Replace("\\?", ".")
                          .Replace("\uE001", "\\?")
                          .Replace("\uE002", "\\*") + "$"
       } : "^" + Regex.Escape(Value) + "$";

@@ -140,13 +140,13 @@ namespace Commands.TestCommands
 
             // Escaped wildcards are swapped for private-use characters first so the * and ? rules
             // below leave them alone; any other ~ is dropped. Example: a~*b* becomes ^a\*b.*$.
-            // Other regex characters are not escaped.
-            var p = input
+            // Other regex characters are escaped so they match literally.
+            var p = Regex.Escape(input
                 .Replace("~?", "\uE001")
                 .Replace("~*", "\uE002")
-                .Replace("~", "")
-                .Replace("*", ".*")
-                .Replace("?", ".")
+                .Replace("~", ""))
+                .Replace("\\*", ".*")
+                .Replace("\\?", ".")
                 .Replace("\uE001", "\\?")
                 .Replace("\uE002", "\\*");
 
