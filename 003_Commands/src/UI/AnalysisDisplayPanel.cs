@@ -34,7 +34,7 @@ namespace Commands.UI
             var new_plane = new Plane(plane);
 
 
-            var active_viewport = View().ActiveViewport;
+            var active_viewport = (View() ?? doc.Views.ActiveView)?.ActiveViewport;
             m_dimension_scale = Rhino.Geometry.AnnotationBase.GetDimensionScale(doc, dimensionStyle, active_viewport);
             m_base_text_xform = m_text.GetTextTransform(m_dimension_scale, m_dimension_style);
 

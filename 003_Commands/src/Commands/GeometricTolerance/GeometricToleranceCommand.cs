@@ -213,7 +213,7 @@ namespace Commands.Commands.GeometricTolerance
       // Make a cached copy of the text rotation transformation
       Plane target = new Plane (plane);
 
-      RhinoViewport vp = View().ActiveViewport;
+      RhinoViewport vp = (View() ?? doc.Views.ActiveView)?.ActiveViewport;
       double dimscale = AnnotationBase.GetDimensionScale(doc, dimensionStyle, vp);
       // This transform is rotation and scale only, computed once for the view's dimension scale.
       // Mouse moves then add translation on top of it.
