@@ -450,6 +450,7 @@ namespace Commands.UI.AnnotationStyles
     public AngleDisplayFormat AngleFormat { get => m_style.AngleFormat; set => Set(m_style.AngleFormat, value, v => m_style.AngleFormat = v); }
     public IEnumerable<object> AngleResolutions => Resolutions(7);
     public int AngleResolution { get => m_style.AngleResolution; set => Set(m_style.AngleResolution, value, v => m_style.AngleResolution = v); }
+    public double AngleRoundOff { get => m_style.AngularRoundoff; set => Set(m_style.AngularRoundoff, value, v => m_style.AngularRoundoff = v); }
     public ZeroSuppression AngleZeroSuppress { get => m_style.AngleZeroSuppress; set => Set(m_style.AngleZeroSuppress, value, v => m_style.AngleZeroSuppress = v); }
     #endregion
 
