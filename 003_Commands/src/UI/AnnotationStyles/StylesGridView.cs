@@ -47,9 +47,18 @@ namespace Commands.UI.AnnotationStyles
       });
 
       // Selection binding is one way only; pushes from the view model are handled by
-      // SelectViewModelRows.
+      // SelectViewModelRows, and the grid's own selection goes to the view model in
+      // OnSelectionChanged.
       this.BindDataContext(c => c.DataStore, (StylesViewModel m) => m.FilteredAnnotationStyles, DualBindingMode.OneWay);
       this.BindDataContext(c => c.SelectedItems, (StylesViewModel m) => m.SelectedObjects, DualBindingMode.OneWay);
+    }
+
+    protected override void OnSelectionChanged(EventArgs e)
+    {
+      base.OnSelectionChanged(e);
+      // A selection set from the view model is not sent back to it.
+      if (!m_setting_selection && m_styles != null && ReferenceEquals(DataStore, m_styles.FilteredAnnotationStyles))
+        m_styles.SelectedObjects = SelectedItems.ToArray();
     }
 
     protected override void OnDataContextChanged(EventArgs e)
