@@ -127,7 +127,7 @@ namespace Commands.UI.AnnotationStyles
       if( null != dimStyle && !dimStyle.IsCurrentStyle )
       {
         DimensionStyle ds = doc.DimStyles.FindId( dimStyle.Id );
-        if( !doc.DimStyles.SetCurrent(ds.Index, false) )
+        if( null == ds || !doc.DimStyles.SetCurrent(ds.Index, false) )
           rc = Result.Failure;
       }
 
@@ -228,6 +228,8 @@ namespace Commands.UI.AnnotationStyles
       // written to the table at once only in immediate mode.
       using (var newStyle = NewStyleDialog.GetNewStyle(this, EtoParentWindow, SelectedItems))
       {
+        if (newStyle == null)
+          return;
         foreach (var s in SelectedItems)
         {
           s.CopyFrom(newStyle);
@@ -787,7 +789,10 @@ namespace Commands.UI.AnnotationStyles
     void MakeCurrent(DimensionStyle style)
     {
       if (style == null)
+      {
         Current = null;
+        return;
+      }
       Current = FindOrAddAnnotationStyle(style);
     }
 
