@@ -507,10 +507,17 @@ namespace Commands.UI.DocumentProperties
               if (existing_hatch is not null)
               {
                 var stringname = existing_hatch.Name;
-                // The suffix is the count of names containing the existing name, plus one. For
-                // example, "Solid" with "Solid" and "Solid 02" present becomes "Solid 03".
+                // The suffix starts at the count of names containing the existing name, plus one,
+                // and rises until the name is unused. For example, "Solid" with "Solid" and
+                // "Solid 02" present becomes "Solid 03".
                 var index = HatchCollection.Count(c => c.Name.Contains(stringname)) + 1;
                 var newname = stringname + " " + index.ToString().PadLeft(2, '0');
+                while (HatchCollection.Any(c => string.Equals(c.Name, newname, StringComparison.InvariantCultureIgnoreCase)) ||
+                       new_hatch_items.Any(c => string.Equals(c.Name, newname, StringComparison.InvariantCultureIgnoreCase)))
+                {
+                  index++;
+                  newname = stringname + " " + index.ToString().PadLeft(2, '0');
+                }
                 new_hatch_item.Name = newname;
                 new_hatch_item.HatchPattern.Name = newname;
               }
@@ -820,7 +827,7 @@ namespace Commands.UI.DocumentProperties
             count++;
           }
           var section_style = obj.Attributes.GetCustomSectionStyle();
-          if (section_style?.HatchIndex == hatchPatternIndex)
+          if (section_style?.HatchIndex == hatchPatternIndex || DeletedItems.Any(d => d.HatchPattern.Index == section_style?.HatchIndex))
           {
             // The attributes are duplicated so the change goes through ModifyAttributes and is
             // recorded by the document, instead of altering the live attributes.
