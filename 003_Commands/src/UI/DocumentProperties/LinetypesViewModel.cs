@@ -1872,7 +1872,7 @@ internal class LinetypesViewModel : ViewModel
           return;
         }
 
-        ObjectsToResetLinetype = new List<RhinoObject>();
+        ObjectsToResetLinetype ??= new List<RhinoObject>();
         ObjectsToResetLinetype.AddRange(objects_in_doc);
       }
 
@@ -1887,10 +1887,11 @@ internal class LinetypesViewModel : ViewModel
 
         if (show_message != ShowMessageResult.Yes)
         {
+          ObjectsToResetLinetype?.RemoveAll(objects_in_doc.Contains);
           return;
         }
 
-        LayersToResetLinetype = new List<Layer>();
+        LayersToResetLinetype ??= new List<Layer>();
         LayersToResetLinetype.AddRange(layers_in_doc);
       }
 
@@ -1987,6 +1988,7 @@ internal class LinetypesViewModel : ViewModel
         {
           newItem.Import = false;
           newItem.NewLinetype = false;
+          newItem.LineTypeIndex = existing.LineTypeIndex;
           items.Add(newItem);
           removeItems.Add(existing);
         }
@@ -2157,6 +2159,7 @@ internal class LinetypesViewModel : ViewModel
         o.CommitChanges();
       }
 
+      ObjectsToResetLinetype = null;
       Document.Views.Redraw();
     }
   }
@@ -2173,6 +2176,7 @@ internal class LinetypesViewModel : ViewModel
         o.LinetypeIndex = -1;
       }
 
+      LayersToResetLinetype = null;
       Document.Views.Redraw();
     }
   }
