@@ -78,7 +78,7 @@ namespace Commands.UI.DocumentProperties
 
       var button_panel = CreateButtonBar();
       var search = new SearchBox{PlaceholderText = Localization.LocalizeString("Search", 3092)};
-      search.BindDataContext(c=>c.Text, (SectionStylesViewModel m) => m.FilterText, DualBindingMode.OneWay);
+      search.BindDataContext(c=>c.Text, (SectionStylesViewModel m) => m.FilterText, DualBindingMode.TwoWay);
       m_gv = new GridView { Size = new Eto.Drawing.Size(10, 80) };
       m_gv.BindDataContext(c=>c.DataStore, (SectionStylesViewModel m) => m.SectionStylesCollection, DualBindingMode.OneWay);
       m_gv.ShowHeader = true;
