@@ -2860,7 +2860,8 @@ namespace Commands.UI.DocumentProperties
 
       // Hatch edits done in the sub-dialog were buffered there;
       // commit them to the document now that Import is accepted.
-      if (ImportDialog.PendingHatchChanges != null && ImportDialog.PendingHatchChanges.Any())
+      if ((ImportDialog.PendingHatchChanges != null && ImportDialog.PendingHatchChanges.Any())
+        || (pending != null && pending.Any()))
         AddImportedSectionStyleHatches();
 
       if (pending is null)
