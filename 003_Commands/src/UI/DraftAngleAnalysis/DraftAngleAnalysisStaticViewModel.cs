@@ -284,8 +284,7 @@ namespace Commands.UI.DraftAngleAnalysis
     {
       var analysis_objects = GetAnalysisObjects();
       // Analysis display is switched off on the analysed objects while the user picks. It is
-      // switched back on before returning, except on the first-point cancel path, which returns
-      // early and leaves it off.
+      // switched back on before returning, on every path.
       SetAnalysisState(analysis_objects, false);
 
       // Get start point ...
@@ -294,6 +293,7 @@ namespace Commands.UI.DraftAngleAnalysis
       gp.Get();
       if (gp.Result() != GetResult.Point)
       {
+        SetAnalysisState(analysis_objects, true);
         //Cancel this thing again and set the button back to no direction
         return Vector3d.Unset;
       }
