@@ -94,12 +94,13 @@ namespace Commands.UI
       {
         var ctl = new DropDown();
         ctl.DataStore = Enum.GetNames(model.Setting.Type);
-        // The setting stores the enum's integer value as text, shown in the drop-down by index.
-        // Unparsable text falls back to index 0, and a picked index goes back through
-        // Enum.ToObject as an invariant-culture number.
+        var values = Enum.GetValues(model.Setting.Type);
+        // The setting stores the enum's integer value as text, shown in the drop-down at the
+        // member's position. Unparsable text falls back to index 0, and a picked index goes back
+        // as that member's value, written as an invariant-culture number.
         ctl.SelectedIndexBinding.Bind(
           Binding.Property(model, (SettingValueViewModel m) => m.Value)
-            .Convert(r => int.TryParse(r, out int i) ? i : 0, r => ((int)Enum.ToObject(model.Setting.Type, r)).ToString(System.Globalization.CultureInfo.InvariantCulture))
+            .Convert(r => int.TryParse(r, out int i) ? Array.IndexOf(values, Enum.ToObject(model.Setting.Type, i)) : 0, r => ((int)values.GetValue(r)).ToString(System.Globalization.CultureInfo.InvariantCulture))
         );
         return ctl;
       }
