@@ -176,6 +176,7 @@ namespace Commands.UI.EmapAnalysis
       }
 
       selectedImagePath = newImageToUse;
+      ViewModel.SetFileName(newImageToUse);
 
       //update UI
       CreateUI();
