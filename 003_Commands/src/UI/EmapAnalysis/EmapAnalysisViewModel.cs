@@ -108,6 +108,7 @@ namespace Commands.UI.EmapAnalysis
       ApplicationSettings.EmapAnalysisSettings.FileName = filename;
       // Clears the cached list so FileNames rebuilds from settings on next access.
       m_FileNames = null;
+      m_SelectedFileNameIndex = -1;
     }
 
     public FileNameAbbreviation[] FileNames
@@ -153,6 +154,7 @@ namespace Commands.UI.EmapAnalysis
       // Defaults are placed ahead of the existing entries; duplicates are not removed here.
       ApplicationSettings.EmapAnalysisSettings.SetFileNames(ApplicationSettings.EmapAnalysisSettings.GetDefaultFileNames().Concat(existing));
       m_FileNames = null;
+      m_SelectedFileNameIndex = -1;
     }
 
     public class FileNameAbbreviation
