@@ -116,6 +116,7 @@ namespace Commands.UI
           null,
 
           new TableRow(new TableRow{Cells = { m_crvgraph_check, m_crvgraph_scale, null } }),
+          new TableRow(m_polygon_check),
 
           new TableRow { Cells = {new TableLayout { Spacing = new Size(5, 5), Rows = {
                                             new TableRow(null, ok_button, cancel_button, null) }
