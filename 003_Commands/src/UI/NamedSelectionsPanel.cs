@@ -544,7 +544,9 @@ namespace Commands.UI
         treeGridItems.AddRange(newCollection);
         // The sorted rows replace the view model's collection, so later drags and filters work on
         // the sorted order.
+        ViewModel.TreeGridCollection.CollectionChanged -= OnCollectionChanged;
         ViewModel.TreeGridCollection = treeGridItems;
+        treeGridItems.CollectionChanged += OnCollectionChanged;
 
         RefreshDataStore();
 
@@ -557,7 +559,9 @@ namespace Commands.UI
           : ViewModel.TreeGridCollection.OfType<NsGridItem>().ToList().OrderByDescending(c => c.NamedSelection.ItemCount);
         var treeGridItems = new TreeGridItemCollection();
         treeGridItems.AddRange(newCollection);
+        ViewModel.TreeGridCollection.CollectionChanged -= OnCollectionChanged;
         ViewModel.TreeGridCollection = treeGridItems;
+        treeGridItems.CollectionChanged += OnCollectionChanged;
 
         RefreshDataStore();
 
