@@ -131,7 +131,15 @@ namespace Commands.UI
       // Buttons and label must exist before the first refresh, since it sets their text and
       // visibility.
       _refreshView();
-      notification.PropertyChanged += (sender, e) => _refreshView();
+      PropertyChangedEventHandler onNotificationChanged = (sender, e) => _refreshView();
+      notification.PropertyChanged += onNotificationChanged;
+      Shown += (sender, e) =>
+      {
+        notification.PropertyChanged -= onNotificationChanged;
+        notification.PropertyChanged += onNotificationChanged;
+        _refreshView();
+      };
+      Closed += (sender, e) => notification.PropertyChanged -= onNotificationChanged;
 
       Button okButton;
       Button cancelButton;
