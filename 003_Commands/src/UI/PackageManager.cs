@@ -1068,6 +1068,9 @@ namespace Commands.UI
           };
           labelName.BindDataContext(c => c.Text, (PackageInformation m) => m.Name);
           var dd_versions = new DropDown();
+          dd_versions.BindDataContext(c => c.DataStore, (PackageInformation m) => m.VersionsFilterCollection);
+          dd_versions.ItemTextBinding = new DelegateBinding<Version, string>(r => r.Number);
+          dd_versions.SelectedValueBinding.BindDataContext((PackageInformation m) => m.SelectedVersion);
           dd_versions.BindDataContext(c => c.Visible, (PackageInformation m) => m.HasVersions);
           var authorLabel = new StaticAlignedLabel(TextAlignment.Left)
           {
@@ -1137,9 +1140,9 @@ namespace Commands.UI
             if (!(s is Button button && button.DataContext is PackageInformation pi))
               return;
 
-            // The view model is read from the main form's DataContext, not this dialog's; when
+            // The view model is read from the DataContext of the window that holds the button; when
             // that context is not a PackageManagerViewModel the click does nothing.
-            if (!(Application.Instance.MainForm?.DataContext is PackageManagerViewModel pmvm))
+            if (!(button.ParentWindow?.DataContext is PackageManagerViewModel pmvm))
               return;
 
             new InstallDialog(pmvm, pi).ShowModal();
