@@ -620,7 +620,7 @@ namespace Commands.UI
         void UpdateURLBtn_Click()
         {
             string url = PluginInfo.Info.UpdateUrl;
-            if (url.Length == 1)
+            if (string.IsNullOrEmpty(url))
                 return;
 
             ProcessStartInfo info = new ProcessStartInfo();
@@ -643,7 +643,7 @@ namespace Commands.UI
         void LinkBtn_Click()
         {
             string email = PluginInfo.Info.Email;
-            if (email.Length == 1)
+            if (string.IsNullOrEmpty(email))
                 return;
 
             ProcessStartInfo info = new ProcessStartInfo();
@@ -664,7 +664,7 @@ namespace Commands.UI
         void WebLinkBtn_Click()
         {
             string url = PluginInfo.Info.WebSite;
-            if (url.Length == 1)
+            if (string.IsNullOrEmpty(url))
                 return;
 
             ProcessStartInfo info = new ProcessStartInfo();
