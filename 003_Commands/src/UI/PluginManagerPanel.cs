@@ -573,6 +573,7 @@ namespace Commands.UI
       // An entry matches when any command name contains the text or the display name contains it,
       // ignoring case. Searching "line" finds a plug-in whose command is "Polyline".
       m_plugins.Filter = filter => filter.Commands.FindAll(x => x.IndexOf(g_search_txt.Text, StringComparison.OrdinalIgnoreCase) >= 0).Count > 0 || filter.Name.ToLowerInvariant().Contains(g_search_txt.Text.ToLowerInvariant());
+      m_current_filter = m_plugins.Filter;
 
       // Row 0 is selected only when it is not already selected, which avoids a repeated
       // selection-changed round trip on each keystroke.
