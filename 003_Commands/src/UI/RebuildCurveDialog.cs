@@ -89,7 +89,7 @@ namespace Commands.UI
       var lblOutputSpanCount = new SecondaryLabel{ Width = 100 };
       var lblInputSpanCount = new SecondaryLabel();
 
-      RebuildMethod rebuildMethod = RebuildMethod.ByPointCount;
+      RebuildMethod rebuildMethod = options.PointCount == 0 ? RebuildMethod.ToTolerance : RebuildMethod.ByPointCount;
 
       var rbRebuildMethod = new RadioButtonList
       {
@@ -168,6 +168,7 @@ namespace Commands.UI
           stDegree.Value = Math.Min(stPtCountMin.Value, stDegree.Value);
         else
           stDegree.Value = Math.Min(stPtCountMin.Value - 1, stDegree.Value);
+        dontProcessUpdate = false;
         // Keeps the maximum at least one above the minimum, so a minimum of 6 forces a maximum of
         // 7 or more before the range is sent to options.
         stPtCountMax.MinValue = stPtCountMin.Value + 1;
