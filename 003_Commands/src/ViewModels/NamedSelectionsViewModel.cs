@@ -791,7 +791,7 @@ namespace Commands.ViewModels
         }
         if (!TreeGridCollection.Contains(item))
         {
-          TreeGridCollection.Insert(item.NamedSelection.TreeIndex, item);
+          TreeGridCollection.Insert(Math.Min(item.NamedSelection.TreeIndex, TreeGridCollection.Count), item);
         }
       }
     }
@@ -837,7 +837,7 @@ namespace Commands.ViewModels
             var gripCount = 0;
 
             if (!idIsPurged)
-              gripCount = ro.GetGrips().ToList().Count;
+              gripCount = ro.GetGrips()?.Length ?? -1;
             foreach (var item in grip_list)
             {
               if (idIsPurged)
@@ -846,7 +846,7 @@ namespace Commands.ViewModels
               }
               else
               {
-                item.IsDeleted = item.GripIndex >= gripCount;
+                item.IsDeleted = gripCount >= 0 && item.GripIndex >= gripCount;
               }
             }
           }
@@ -967,7 +967,7 @@ namespace Commands.ViewModels
         foreach (var StandardObject in nsParent.NamedSelection.StandardObjectTypes.Where(c =>
                    c.ObjectsMap.Any(j => !j.Value.IsDeleted)))
         {
-          var copyStd = new List<NsStandardObject> { nsParent.NamedSelection.StandardObjectTypes[insert_index] };
+          var copyStd = new List<NsStandardObject> { StandardObject };
           nsParent.Children.Add(new NsGridItem
           {
             NamedSelection = new NamedSelection
@@ -1003,7 +1003,7 @@ namespace Commands.ViewModels
         foreach (var SubObject in nsParent.NamedSelection.SubObjects.Where(c =>
                    c.SubObjectChildren.Any(j => !j.IsDeleted)))
         {
-          var copySo = new List<NsSubObject> { nsParent.NamedSelection.SubObjects[insert_index] };
+          var copySo = new List<NsSubObject> { SubObject };
           nsParent.Children.Add(new NsGridItem
           {
             NamedSelection = new NamedSelection
@@ -1352,7 +1352,8 @@ namespace Commands.ViewModels
             else
             {
               var parent = tgi.Parent as NsGridItem;
-              var removeChild = parent?.Children.FirstOrDefault(i => i.Equals(tgi));
+              var removeChild = parent?.Children.FirstOrDefault(i => i.Equals(tgi) ||
+                (i is NsGridItem c && c.NamedSelection.Name == tgi.NamedSelection.Name));
 
               if (removeChild != null)
               {
