@@ -368,7 +368,22 @@ namespace Commands.ViewModels
         int total = yackages.Count();
         for (var i = 0; i < total; i += perPage)
         {
-          var packages = await GetOnlinePackages(yackages.Skip(i).Take(perPage));
+          IEnumerable<PackageInformation> packages;
+          try
+          {
+            packages = await GetOnlinePackages(yackages.Skip(i).Take(perPage));
+          }
+          catch (Exception ex)
+          {
+            if (ct.IsCancellationRequested)
+              return;
+            Application.Instance.Invoke(() =>
+            {
+              ErrorMessage = $"{Localization.LocalizeString("Failed to fetch packages from source(s)", 2208)}: \"{Sources}\"\n\n{ex.Message}";
+              Spin = false;
+            });
+            return;
+          }
           // Checked after the await because the page fetch itself ignores the token; a search
           // replaced while the page was loading must not touch the collection that the newer
           // search has cleared.
