@@ -98,7 +98,19 @@ namespace TheSwarm
       // again.
       if (open.ShowDialog(this.FindForm()) != System.Windows.Forms.DialogResult.OK)
         return;
-      AttemptLoadImageFile(open.FileName);
+      try
+      {
+        AttemptLoadImageFile(open.FileName);
+      }
+      catch (Exception ex)
+      {
+        Bitmap icon = new Bitmap(pnlIcon.Width, pnlIcon.Height, PixelFormat.Format24bppRgb);
+        System.Drawing.Graphics graph = System.Drawing.Graphics.FromImage(icon);
+        graph.Clear(pnlIcon.BackColor);
+        graph.DrawString(ex.Message, pnlIcon.Font, System.Drawing.Brushes.DarkRed, pnlIcon.ClientRectangle);
+        graph.Dispose();
+        pnlIcon.BackgroundImage = icon;
+      }
     }
 
     private void pnlIcon_DragEnter(object sender, System.Windows.Forms.DragEventArgs e)
