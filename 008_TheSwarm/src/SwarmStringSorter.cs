@@ -23,7 +23,7 @@ namespace TheSwarm
 
             for (int i = 0; i < l; i++)
             {
-                factor += CharFactor(s[i]);
+                factor += CharFactor(s[i]) * scale;
                 scale *= char_div;
             }
 
