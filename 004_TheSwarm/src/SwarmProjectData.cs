@@ -17,8 +17,7 @@ namespace TheSwarm
     internal Bitmap m_icon;
     internal SwarmProjectType m_type;
     /// <summary>
-    /// Read replaces this with null when the archive holds no keywords, so Keywords can return null
-    /// after loading.
+    /// Read leaves this empty when the archive holds no keywords.
     /// </summary>
     internal List<string> m_keys = new List<string>();
 
@@ -191,7 +190,7 @@ namespace TheSwarm
       m_id = Guid.Empty;
       m_name = null;
       m_desc = null;
-      m_keys = null;
+      m_keys = new List<string>();
       m_type = SwarmProjectType.unset;
       m_icon = null;
       m_color = Color.Transparent;

@@ -546,9 +546,8 @@ namespace TheSwarm
       m_id = Guid.Empty;
       m_name = null;
       m_desc = null;
-      // m_keys stays null when no Keyword items exist; Write and IsCompleteRecord both allow for
-      // null.
-      m_keys = null;
+      // m_keys stays empty when no Keyword items exist.
+      m_keys = new List<string>();
       m_type = SwarmProjectType.unset;
       m_icon = null;
       m_color = System.Drawing.Color.Transparent;
