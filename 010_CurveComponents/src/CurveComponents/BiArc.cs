@@ -190,14 +190,14 @@ namespace CurveComponents
     }
 
     /// <summary>
-    /// Handles parallel end tangents: if the tangent points straight from B to A, the result is the
+    /// Handles parallel end tangents: if the tangent runs along the line from A to B, the result is the
     /// line from A to B; otherwise the two arcs meet at a point part way from A to B set by the
     /// factor.
     /// </summary>
     private static bool CreateParallelBiArc(Point3d a, Point3d b, Vector3d t, double factor, out Arc segment0, out Arc segment1, out Curve curve)
     {
       Vector3d ab = b - a;
-      if (t.IsParallelTo(ab, 1e-8) == -1)
+      if (t.IsParallelTo(ab, 1e-8) != 0)
       {
         segment0 = Arc.Unset;
         segment1 = Arc.Unset;
