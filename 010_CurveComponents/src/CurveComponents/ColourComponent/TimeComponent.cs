@@ -66,7 +66,7 @@ namespace CurveComponents.ColourComponent
       var now = DateTime.Now;
       // The solution is expired only after a full second, so the outputs change at most once per
       // second even though polling runs four times as often.
-      if ((now - _lastTime).TotalSeconds < 1.0) { return; }
+      if ((now - _lastTime).TotalSeconds < 1.0) { document.ScheduleSolution(250, ScheduleCallback); return; }
 
       // Passing false marks the component expired without starting a new solve here; the scheduled
       // solution does the recompute.
