@@ -48,8 +48,8 @@ namespace CurveComponents.Colours
         // too.
         if (currentW > (int)wavelength + spread) return;
 
-        // Spread is the divisor here, so a spread of zero gives NaN or infinity at the peak.
-        double x = Math.PI * Math.Abs((int)wavelength - currentW) / spread;
+        // Spread is the divisor here; a spread of zero leaves only the peak sample, at full luminance.
+        double x = spread == 0 ? 0.0 : Math.PI * Math.Abs((int)wavelength - currentW) / spread;
         double spreadScale = 0.5 * Math.Cos(x) + 0.5;
         _luminance[i] = luminance * spreadScale;
       }
