@@ -58,9 +58,9 @@ namespace CurveComponents
 			NurbsCurve bzCurve = new NurbsCurve(3, 4);
 			bzCurve.Points[0] = A;
 			bzCurve.Points[1] = A + At;
-			// The end tangent is added to B, not subtracted, so it points back into the curve from
-			// the end point.
-			bzCurve.Points[2] = B + Bt;
+			// The end tangent is subtracted from B, so the curve arrives at the end point along
+			// the end tangent.
+			bzCurve.Points[2] = B - Bt;
 			bzCurve.Points[3] = B;
 
 			// Four control points at degree 3 leave a clamped knot vector of one span; the domain
