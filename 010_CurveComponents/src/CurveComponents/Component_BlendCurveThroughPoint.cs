@@ -151,9 +151,9 @@ namespace CurveComponents
 
             for (int i = 0; i < SampleDensity; i++)
             {
-                // Samples are i/15 of the range, so the upper end itself is never sampled; for
-                // range 0-2 the last factor is 1.8667.
-                factors[i] = range.ParameterAt(i / (double)(SampleDensity));
+                // Samples are i/14 of the range, so both ends are sampled; for
+                // range 0-2 the last factor is 2.
+                factors[i] = range.ParameterAt(i / (double)(SampleDensity - 1));
 
                 var trialCurve = Curve.CreateBlendCurve(A, B, c, factors[i], factors[i]);
                 if (trialCurve == null) continue;
