@@ -119,8 +119,7 @@ namespace CurveComponents
                         GH_Number textValue = null;
                         // Text is converted to a number before clamping. If conversion fails,
                         // textValue stays null and the error branch reports it.
-                        GH_Convert.ToGHNumber(input.QC_Text(), GH_Conversion.Both, ref textValue);
-                        if (textValue != null)
+                        if (GH_Convert.ToGHNumber(input.QC_Text(), GH_Conversion.Both, ref textValue) && textValue != null)
                         {
                             var number = textValue.Value;
                             DA.SetData(0, Math.Max(Math.Min(number, domain.T1), domain.T0));
