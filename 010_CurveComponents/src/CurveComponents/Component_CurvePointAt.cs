@@ -168,7 +168,7 @@ namespace CurveComponents
             {
                 // Text that cannot be parsed leaves the fraction unchanged and adds a warning
                 // instead of failing.
-                if ( double.TryParse(state, out double p) ) { _parameter = p; }
+                if ( double.TryParse(state, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out double p) ) { _parameter = p; }
                 else { throw new Exception("Cannot parse number: " + state); }
             }
             catch ( Exception e )
@@ -182,7 +182,7 @@ namespace CurveComponents
         public string SaveState()
         {
             // Round-trip format, so LoadState restores exactly the same double.
-            return _parameter.ToString("R");
+            return _parameter.ToString("R", System.Globalization.CultureInfo.InvariantCulture);
         }
 
         public void DrawViewportMeshes(IGH_PreviewArgs args) { }

@@ -205,12 +205,12 @@ Namespace Grasshopper.Kernel.Special
 
 #Region "IO"
     Public Function SaveState() As String Implements IGH_StateAwareObject.SaveState
-      Return m_value.ToString()
+      Return m_value.ToString(System.Globalization.CultureInfo.InvariantCulture)
     End Function
     Public Sub LoadState(ByVal state As String) Implements IGH_StateAwareObject.LoadState
       Try
         ' If parsing fails, the exception is swallowed and the current value stays.
-        m_value = Decimal.Parse(state)
+        m_value = Decimal.Parse(state, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture)
         RepairValue()
       Catch ex As Exception
       End Try

@@ -709,14 +709,14 @@ Namespace Grasshopper.Kernel.Special
 #Region " State Aware "
 
     Public Function SaveState() As String Implements IGH_StateAwareObject.SaveState
-      Return m_value.ToString()
+      Return m_value.ToString(System.Globalization.CultureInfo.InvariantCulture)
     End Function
     Public Sub LoadState(ByVal state As String) Implements IGH_StateAwareObject.LoadState
 
       Try
         ' A state string that does not parse leaves the current value unchanged, and the error is
-        ' ignored. Parse here and ToString in SaveState both use the current culture.
-        m_value = Decimal.Parse(state)
+        ' ignored. Parse here and ToString in SaveState both use the invariant culture.
+        m_value = Decimal.Parse(state, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture)
         RepairValue()
       Catch ex As Exception
       End Try

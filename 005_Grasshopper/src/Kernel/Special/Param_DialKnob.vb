@@ -596,13 +596,13 @@ Namespace Grasshopper.Kernel.Special
     End Sub
 
     Public Function SaveState() As String Implements IGH_StateAwareObject.SaveState
-      ' ToString and Decimal.Parse both use the current culture.
-      Return m_value.ToString()
+      ' ToString and Decimal.Parse both use the invariant culture.
+      Return m_value.ToString(System.Globalization.CultureInfo.InvariantCulture)
     End Function
     Public Sub LoadState(state As String) Implements IGH_StateAwareObject.LoadState
       Try
         ' Unparsable state throws before assignment, so the value stays as it was.
-        m_value = Decimal.Parse(state)
+        m_value = Decimal.Parse(state, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture)
         RepairValue()
       Catch
       End Try
