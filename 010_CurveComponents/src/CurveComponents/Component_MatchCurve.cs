@@ -87,11 +87,11 @@ namespace CurveComponents
                 end = 2;
             }
 
-            // End 0 keeps the start point, 1 the end point and 2 both ends of the adjusted curve.
-            var ec = PreserveEnd.StartPoint;
-            if (end == 0) ec = PreserveEnd.StartPoint;
-            if (end == 1) ec = PreserveEnd.EndPoint;
-            if (end == 2) ec = PreserveEnd.BothEnds;
+            // End 0 preserves position, 1 tangency and 2 curvature at the other end of the adjusted curve.
+            var ec = PreserveEnd.Position;
+            if (end == 0) ec = PreserveEnd.Position;
+            if (end == 1) ec = PreserveEnd.Tangency;
+            if (end == 2) ec = PreserveEnd.Curvature;
 
             //Figure out which ends are closest together
             Point3d StartA = crvA.PointAtStart, EndA = crvA.PointAtEnd;
@@ -100,8 +100,8 @@ namespace CurveComponents
             double dSASB = StartA.DistanceTo(StartB), dSAEB = StartA.DistanceTo(EndB);
             double dEASB = EndA.DistanceTo(StartB), dEAEB = EndA.DistanceTo(EndB);
 
-            // Curve A is reversed when its end, not its start, is nearer to some end of B.
-            bool reverse_a = Math.Min(dEASB, dEAEB) < Math.Min(dSASB, dSAEB);
+            // Curve A is reversed when its start, not its end, is nearer to some end of B.
+            bool reverse_a = Math.Min(dSASB, dSAEB) < Math.Min(dEASB, dEAEB);
             // Curve B is reversed when its end is nearer to some end of A than its start is.
             bool reverse_b = Math.Min(dSAEB, dEAEB) < Math.Min(dSASB, dEASB);
 

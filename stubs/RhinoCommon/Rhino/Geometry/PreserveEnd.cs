@@ -1,11 +1,11 @@
-// Stand-in for the host's choice of curve ends kept fixed when a curve is matched to another.
+// Stand-in for the host's continuity kept at the other end of a curve matched to another.
 namespace Rhino.Geometry
 {
   public enum PreserveEnd
   {
     None = 0,
-    StartPoint = 1,
-    EndPoint = 2,
-    BothEnds = 3,
+    Position = 1,
+    Tangency = 2,
+    Curvature = 3,
   }
 }
