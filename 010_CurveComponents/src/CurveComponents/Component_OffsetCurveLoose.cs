@@ -86,6 +86,8 @@ namespace CurveComponents
       if (cp == null || cp.Count < 2) { return false; }
 
       bool periodic = crv.IsPeriodic;
+      // Dropping all but one of the repeated trailing points leaves a closed polygon, so the seam wraps.
+      if (periodic && crv.Degree > 1) { cp.RemoveRange(cp.Count - crv.Degree + 1, crv.Degree - 1); }
       for (int i = 0; i < crv.Points.Count; i++)
       {
         int idx = i;
