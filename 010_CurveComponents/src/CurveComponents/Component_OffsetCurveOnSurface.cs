@@ -47,7 +47,7 @@ namespace CurveComponents
       // The fitting tolerance is capped at 5% of the distance so that small offsets are not
       // swallowed by the document tolerance. For example, with a tolerance of 0.01 and a distance
       // of 0.1, the cap is 0.005.
-      tolerance = Math.Min(tolerance, Math.Abs(dist) * 0.05);
+      if (dist != 0.0) tolerance = Math.Min(tolerance, Math.Abs(dist) * 0.05);
       // Only face 0 is used, and any further faces of a polysurface are ignored.
       Curve[] rc = OffsetOnSurface(surf.Faces[0], curve, dist, tolerance);
       if (rc != null)
