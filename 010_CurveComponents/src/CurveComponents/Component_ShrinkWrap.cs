@@ -186,8 +186,9 @@ namespace CurveComponents
                         // with the instance's model transform.
                         foreach (var geometry in MeshableObjects(definition.Objects.Select(x => x.Geometry), mp))
                         {
-                            geometry.Transform(xform);
-                            yield return geometry;
+                            var placed = geometry.Duplicate();
+                            placed.Transform(xform);
+                            yield return placed;
                         }
                     }
                     continue;
