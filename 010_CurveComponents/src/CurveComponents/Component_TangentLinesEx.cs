@@ -54,7 +54,7 @@ namespace CurveComponents
 
             // Circle B's centre must lie on circle A's plane within 1e-4; a centre off the plane
             // would make the two-dimensional solve below meaningless.
-            if (circle0.Plane.DistanceTo(circle1.Center) > 1e-4)
+            if (Math.Abs(circle0.Plane.DistanceTo(circle1.Center)) > 1e-4)
             {
                 this.AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Input circles must be co-planar");
                 return;
