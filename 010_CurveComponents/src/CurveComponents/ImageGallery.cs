@@ -329,7 +329,9 @@ namespace CurveComponents
 
         System.IO.Stream stream = new System.IO.MemoryStream(data);
 
-        image = new Bitmap(stream);
+        Bitmap loaded = new Bitmap(stream);
+        image = new Bitmap(loaded);
+        loaded.Dispose();
         stream.Close();
       }
       catch (Exception exc)

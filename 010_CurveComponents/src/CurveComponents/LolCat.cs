@@ -281,7 +281,9 @@ namespace CurveComponents
           else
           {
             System.IO.Stream image_data = new System.IO.MemoryStream(e.Result);
-            Bitmap img = new Bitmap(image_data);
+            Bitmap loaded = new Bitmap(image_data);
+            Bitmap img = new Bitmap(loaded);
+            loaded.Dispose();
             image_data.Close();
 
             ImageUpdate up = new ImageUpdate(Invoke_NewImage);
