@@ -146,11 +146,12 @@ namespace CurveComponents
                 }
                 else
                 {
-                    // Stream is closed right after the Bitmap is built; GDI+ may still read from
-                    // the stream later, so pixel access after this point is not guaranteed by the
-                    // shown code.
+                    // Stream is closed right after the Bitmap is copied; the copy holds its own
+                    // pixels, so it does not depend on the stream afterwards.
                     Stream stream = new MemoryStream(e.Result);
-                    Bitmap recvdBmp = new Bitmap(stream);
+                    Bitmap recvdBmp;
+                    using (Bitmap streamBmp = new Bitmap(stream))
+                        recvdBmp = new Bitmap(streamBmp);
                     stream.Close();
 
                     ImageUpdate d = new ImageUpdate(Invoke_NewImage);
