@@ -160,8 +160,9 @@ namespace CurveComponents
                                 // produces when denom is 0; the point then falls through to the
                                 // general weighting.
                                 if (!(fU >= 0) || !(fV >= 0) || !(fW >= 0)) continue;
-                                // On-face weights overwrite the row, but values added by earlier
-                                // faces stay in the other columns.
+                                // On-face weights replace the whole row, so values added by
+                                // earlier faces are cleared first.
+                                weights[i] = new double[vertsR.Length];
                                 weights[i][currentMF[0]] = fU; weights[i][currentMF[1]] = fV; weights[i][currentMF[2]] = fW;
                                 // The sum is set to 1 because u + v + w is already 1; for example
                                 // u=0.2, v=0.3, w=0.5 needs no scaling.
@@ -257,6 +258,7 @@ namespace CurveComponents
                             var fW = (d00 * d21 - d01 * d20) / denom;
                             var fU = 1.0 - fV - fW;
                             if (!(fU >= 0) || !(fV >= 0) || !(fW >= 0)) continue;
+                            weights[i] = new double[vertsR.Length];
                             weights[i][currentMF[0]] = fU; weights[i][currentMF[1]] = fV; weights[i][currentMF[2]] = fW;
                             sumOfWeight = 1.0; meshPointIsOnMeshFace = true;
                             break;
