@@ -52,16 +52,17 @@ namespace CurveComponents
             // afterwards inputs 0 and 1 are read only when recalc is true.
             if (recalc || mmm == null) {
                 Mesh referenceMesh = new Mesh();
-                meshToMorph = new Mesh();
+                Mesh inputMesh = new Mesh();
 
-                if (!DA.GetData(0, ref meshToMorph)) return;
+                if (!DA.GetData(0, ref inputMesh)) return;
 
                 if (!DA.GetData(1, ref referenceMesh)) return;
                 // The reference cage is triangulated before the morph is built from it; the target
                 // mesh is not, so its vertex list is expected to line up with the reference cage.
                 referenceMesh.Faces.ConvertQuadsToTriangles();
 
-                mmm = new MeshMorphMesh(referenceMesh, meshToMorph);
+                mmm = new MeshMorphMesh(referenceMesh, inputMesh);
+                meshToMorph = inputMesh;
             }
 
             Mesh newMesh = new Mesh();
