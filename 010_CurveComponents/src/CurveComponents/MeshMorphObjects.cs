@@ -101,9 +101,10 @@ namespace CurveComponents
                                     // or on the triangle; e.g. the centroid gives u = v = w = 1/3.
                                     if (u >= 0.0 && v >= 0.0 && w >= 0.0)
                                     {
-                                        // Rows still hold angle-based weights from faces visited
-                                        // earlier; those entries stay, and wSum = 1 leaves them
-                                        // undivided later.
+                                        // Angle-based weights from faces visited earlier are
+                                        // cleared so this face alone defines the row, and
+                                        // wSum = 1 leaves it undivided later.
+                                        Array.Clear(weights[i], 0, weights[i].Length);
                                         weights[i][face[0]] = u;
                                         weights[i][face[1]] = v;
                                         weights[i][face[2]] = w;
@@ -328,7 +329,7 @@ namespace CurveComponents
                 mcmg = new List<MeshCageMorphGeometry>();
 
                 Mesh referenceMesh = new Mesh();
-                if (!DA.GetData(1, ref referenceMesh)) return;
+                if (!DA.GetData(1, ref referenceMesh)) { mcmg = null; return; }
                 // The weight code reads only face vertices A, B and C, so quads must be split into
                 // triangles first.
                 referenceMesh.Faces.ConvertQuadsToTriangles();
@@ -359,11 +360,15 @@ namespace CurveComponents
                         g = GH_Convert.ToGeometryBase(gg);
                     }
 
-                    // Items that cannot be converted are dropped, which makes newGeo shorter than
-                    // the tree and shifts or overruns the regrouping below.
+                    // Items that cannot be converted keep a null entry, so newGeo stays aligned
+                    // with the tree for the regrouping below.
                     if (g != null)
                     {
                         mcmg.Add(new MeshCageMorphGeometry(referenceMesh, targetMesh, g, cone));
+                    }
+                    else
+                    {
+                        mcmg.Add(null);
                     }
                 }
             }
@@ -376,7 +381,7 @@ namespace CurveComponents
             List<GeometryBase> newGeo = new List<GeometryBase>();
             for (int i = 0; i < mcmg.Count; i++)
             {
-                newGeo.Add(mcmg[i].ApplyMorph(targetVerts, tol));
+                newGeo.Add(mcmg[i]?.ApplyMorph(targetVerts, tol));
             }
 
             // get old tree structure and populate new tree with morphed geometry
