@@ -28,9 +28,9 @@ namespace DimensionComponents
             var tanA = A - M;
             var tanB = B - M;
 
-            // Parallel legs give no defined angle; the two leg lines stay drawn but no arc or
+            // Parallel or opposite legs give no defined plane; the two leg lines stay drawn but no arc or
             // native dimension is made.
-            if (tanA.IsParallelTo(tanB, RhinoMath.ToRadians(0.01)) == 1)
+            if (tanA.IsParallelTo(tanB, RhinoMath.ToRadians(0.01)) != 0)
                 return;
 
             tanA.Unitize();
