@@ -164,6 +164,18 @@ namespace Tests
     }
 
     [Fact]
+    public void MergeSrfTakesAToleranceTypedBeforeTheSurfaces()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var a = s.Doc.Objects.AddSurface(Patch(0, 0, 0.5, 0, 1, 0));
+        var b = s.Doc.Objects.AddSurface(Patch(1, 0, 1.5, 0.5, 2, 1));
+        s.Run("-MergeSrf Tolerance 0.01 " + a + " " + b);
+        Assert.IsType<Brep>(Assert.Single(s.Doc.Objects).Geometry);
+      }
+    }
+
+    [Fact]
     public void DevLoftAddsTheRuledSurfaceBetweenTheRails()
     {
       using (var s = new CommandsTests.Session())
@@ -173,7 +185,7 @@ namespace Tests
         rail1.Translate(new Vector3d(0, 0, 3));
         var r0 = s.Doc.Objects.AddCurve(rail0);
         var r1 = s.Doc.Objects.AddCurve(rail1);
-        s.Run("DevLoft " + r0 + " " + r1);
+        s.Run("DevLoft " + r0 + " " + r1 + " \"\"");
         var brep = s.Doc.Objects.Select(o => o.Geometry).OfType<Brep>().Single();
         foreach (var v in brep.Vertices.Select(x => x.Location))
         {

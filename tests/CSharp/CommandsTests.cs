@@ -260,6 +260,17 @@ namespace Tests
     }
 
     [Fact]
+    public void LinetypeWithShapesCancelledAtTheOptionsAddsNoLinetype()
+    {
+      using (var s = new Session())
+      {
+        var id = s.Doc.Objects.AddCircle(new Circle(new Point3d(1, 0, 0), 1));
+        s.Run("LinetypeWithShapes " + id + " \"\" Name Dots !");
+        Assert.True(s.Doc.Linetypes.Find("Dots") < 0);
+      }
+    }
+
+    [Fact]
     public void JoinTextPutsTheSecondTextOnANewLineOfTheFirstAndDeletesBoth()
     {
       using (var s = new Session())
