@@ -63,6 +63,21 @@ namespace Tests
     }
 
     [Fact]
+    public void SylelixMemoryTextureTilesForNegativeCoordinates()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = s.Doc.Objects.AddBrep(Brep.CreateFromBox(new BoundingBox(0, 0, 0, 1, 1, 1)));
+        s.Run("TestSylelixMemoryTexture " + id);
+        var tex = s.Doc.Objects.FindId(id).RenderMaterial.GetTextureFromUsage(RenderMaterial.StandardChildSlots.Diffuse);
+        var bitmap = (System.Drawing.Bitmap)tex.GetType().GetProperty("BitmapTexture").GetValue(tex);
+        // u = -0.45 is u = 0.55 of the tile before: column 5; v = -0.75 is v = 0.25: row 2.
+        var colour = tex.CreateEvaluator(RenderTexture.TextureEvaluatorFlags.Normal).GetColor(new Point3d(-0.45, -0.75, 0), Vector3d.Zero, Vector3d.Zero);
+        Assert.Equal(bitmap.GetPixel(5, 2).ToArgb(), colour.AsSystemColor().ToArgb());
+      }
+    }
+
+    [Fact]
     public void AddGuideNetStoresTheGuidesInTheDocumentAndReadsThemBack()
     {
       using (var s = new CommandsTests.Session())

@@ -95,6 +95,47 @@ namespace Tests
     }
 
     [Fact]
+    public void CenterObjectsCancelledAtTheMethodPromptLeavesTheObjectsInPlace()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var line = s.Doc.Objects.AddLine(new Point3d(10, 0, 0), new Point3d(20, 0, 0));
+        // The input ends at the method prompt, which cancels it.
+        s.Run("TestCenterObjects " + line + " \"\"");
+        Assert.Contains("Command TestCenterObjects: Cancel", s.Text);
+        var curve = ((Rhino.DocObjects.CurveObject)s.Doc.Objects.FindId(line)).CurveGeometry;
+        Assert.Equal(new Point3d(10, 0, 0), curve.PointAtStart);
+      }
+    }
+
+    [Fact]
+    public void LinetypeUsageToggleTurnsTheStoredSettingBackOff()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var ps = Rhino.PersistentSettings.RhinoAppSettings;
+        ps.DeleteItem("LinetypeUsage");
+        s.Run("TestLinetypeUsage Toggle");
+        Assert.True(ps.GetBool("LinetypeUsage", false));
+        s.Run("TestLinetypeUsage Toggle");
+        Assert.False(ps.GetBool("LinetypeUsage", true));
+        ps.DeleteItem("LinetypeUsage");
+      }
+    }
+
+    [Fact]
+    public void ParallelReflectedMakesTheActiveViewParallel()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // The active view is the perspective one.
+        Assert.False(s.Doc.Views.ActiveView.ActiveViewport.IsParallelProjection);
+        s.Run("TestParallelReflected");
+        Assert.True(s.Doc.Views.ActiveView.ActiveViewport.IsParallelProjection);
+      }
+    }
+
+    [Fact]
     public void DragStrengthTestCommandRuns()
     {
       using (var s = new CommandsTests.Session())
