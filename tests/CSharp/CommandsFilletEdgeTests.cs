@@ -65,6 +65,27 @@ namespace Tests
     }
 
     [Fact]
+    public void FilletEdgeShowsTheRadiusInItsOnScreenLabel()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        AddBox(s);
+        string label = null, radius = null;
+        EventHandler<Eto.Headless.ShowingEventArgs> look = (sender, e) =>
+        {
+          if (!(e.Widget is Eto.Forms.Form form) || form.GetType().Name != "FilletEdgeTetheredForm") return;
+          label = form.Children.OfType<Eto.Forms.Label>().First().Text;
+          radius = ((double)form.DataContext.GetType().GetProperty("Radius").GetValue(form.DataContext)).ToString("#0.000");
+        };
+        Eto.Headless.HeadlessPlatform.Showing += look;
+        try { s.Run("FilletEdge \"\""); }
+        finally { Eto.Headless.HeadlessPlatform.Showing -= look; }
+        Assert.NotNull(radius);
+        Assert.Equal(radius, label);
+      }
+    }
+
+    [Fact]
     public void ExtractConnectedMeshFacesTakesTheFlatFacesAndLeavesTheBentOne()
     {
       using (var s = new CommandsTests.Session())

@@ -55,6 +55,26 @@ namespace Tests
     }
 
     [Fact]
+    public void TurningBorderOnlyOffShowsMakeCopyOffAsTheFacesAreThenExtracted()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // A square and a 4 by 1 face: only the long one passes the aspect ratio of 2.5.
+        var mesh = new Mesh();
+        foreach (var p in new[] { new Point3d(0, 0, 0), new Point3d(1, 0, 0), new Point3d(5, 0, 0), new Point3d(0, 1, 0), new Point3d(1, 1, 0), new Point3d(5, 1, 0) })
+          mesh.Vertices.Add(p);
+        mesh.Faces.AddFace(0, 1, 4, 3);
+        mesh.Faces.AddFace(1, 2, 5, 4);
+        var id = s.Doc.Objects.AddMesh(mesh);
+        s.Run("-ExtractMeshFacesByAspectRatio " + id + " BorderOnly=No MakeCopy=Yes BorderOnly=Yes BorderOnly=No \"\"");
+        // The last prompt shows what Enter does: the face is taken out, not copied.
+        var prompts = s.Text.Split('\n').Where(l => l.StartsWith("Press Enter when done")).ToList();
+        Assert.EndsWith("MakeCopy=No )", prompts.Last().TrimEnd());
+        Assert.Single(((Mesh)s.Doc.Objects.FindId(id).Geometry).Faces);
+      }
+    }
+
+    [Fact]
     public void SelMeshFacesByAreaSelectsTheFacesAsSubObjects()
     {
       using (var s = new CommandsTests.Session())
