@@ -33,5 +33,27 @@ namespace Tests
         Assert.Equal(new Point3d(0, 0, 1), p);
       }
     }
+
+    [Fact]
+    public void GripOfASurfaceObjectMovedAlongItsNormalIsCommitted()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = s.Doc.Objects.AddSurface(new PlaneSurface(Plane.WorldXY, new Interval(0, 4), new Interval(0, 4)).ToNurbsSurface());
+        var obj = s.Doc.Objects.FindId(id);
+        obj.GripsOn = true;
+        obj.GetGrips()[0].Select(true);
+
+        s.Run("MoveUVN");
+        var vm = (MoveUvnViewModel)((MoveUvnPanel)Panels.GetPanel(MoveUvnPanel.PanelId)).DataContext;
+        vm.MoveSelectedGripsRelative(0, 0, 64);
+        s.Run("MoveUVN");
+
+        var g = s.Doc.Objects.FindId(id).Geometry;
+        var srf = g as Surface ?? ((Brep)g).Faces[0].UnderlyingSurface();
+        srf.ToNurbsSurface().Points.GetPoint(0, 0, out Point3d p);
+        Assert.Equal(new Point3d(0, 0, 1), p);
+      }
+    }
   }
 }

@@ -183,5 +183,51 @@ namespace Tests
         File.Delete(marker);
       }
     }
+
+    [Fact]
+    public void ResetFactoryResetKeepsTheLicenceCacheInTheDataFolder()
+    {
+      var data = FileSettings.GetDataFolder(true);
+      var marker = Path.Combine(data, "h3-" + Path.GetRandomFileName() + ".xml");
+      File.WriteAllText(marker, "<settings/>");
+      var cache = Path.Combine(data, "ra_cache.txt");
+      var hadCache = File.Exists(cache);
+      if (!hadCache) File.WriteAllText(cache, "licence cache");
+      var root = FileSettings.GetRootFolder(true);
+      var before = Directory.GetDirectories(root).ToList();
+      EventHandler<ShowingEventArgs> answer = (sender, e) =>
+      {
+        if (e.Widget is Rhino.UI.Forms.CommandDialog dialog)
+        {
+          dialog.Children.OfType<CheckBox>().Single(c => c.Text.StartsWith("Factory reset")).Checked = true;
+          dialog.OkButton.PerformClick();
+        }
+      };
+      HeadlessPlatform.Showing += answer;
+      try
+      {
+        using (var s = new CommandsTests.Session())
+          s.Run("Reset");
+        Assert.True(File.Exists(cache));
+        Assert.False(File.Exists(marker));
+      }
+      finally
+      {
+        HeadlessPlatform.Showing -= answer;
+        PersistentSettings.RhinoAppSettings.ResettingDontWrite = false;
+        foreach (var backup in Directory.GetDirectories(root).Except(before))
+        {
+          foreach (var file in Directory.GetFiles(backup, "*", SearchOption.AllDirectories))
+          {
+            var target = Path.Combine(data, file.Substring(backup.Length + 1));
+            Directory.CreateDirectory(Path.GetDirectoryName(target));
+            if (!File.Exists(target)) File.Copy(file, target);
+          }
+          Directory.Delete(backup, true);
+        }
+        File.Delete(marker);
+        if (!hadCache) File.Delete(cache);
+      }
+    }
   }
 }

@@ -99,6 +99,26 @@ namespace Tests
     }
 
     [Fact]
+    public void MultiMatchOnAFaceOfAPolysurfaceKeepsItsOtherFaces()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var box = Brep.CreateFromBox(new BoundingBox(new Point3d(0, 0, -1), new Point3d(1, 1, 0)));
+        var id = s.Doc.Objects.AddBrep(box);
+        int top = Enumerable.Range(0, box.Faces.Count).Single(i => box.Faces[i].GetBoundingBox(true).Min.Z > -1e-9);
+        var target = Patch(1.2, 0.3, 1.6, 0.3, 2, 0.6).ToBrep();
+        var targetId = s.Doc.Objects.AddBrep(target);
+        int edge = Enumerable.Range(0, target.Edges.Count).Single(i => Math.Abs(target.Edges[i].PointAtStart.X - 1.2) < 1e-9 && Math.Abs(target.Edges[i].PointAtEnd.X - 1.2) < 1e-9);
+        s.Run("TestMultiMatch " + id + ":f" + top + " " + targetId + ":e" + edge + " \"\"");
+        Assert.Contains("Command TestMultiMatch: Success", s.Text);
+        var result = (Brep)s.Doc.Objects.FindId(id).Geometry;
+        Assert.Equal(6, result.Faces.Count);
+        // The bottom face is left where it was.
+        Assert.Contains(Enumerable.Range(0, 6), i => Math.Abs(result.Faces[i].GetBoundingBox(true).Max.Z + 1) < 1e-9);
+      }
+    }
+
+    [Fact]
     public void MultiMatchRefusesACurveThatIsNoEdge()
     {
       using (var s = new CommandsTests.Session())

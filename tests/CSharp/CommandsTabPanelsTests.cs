@@ -181,7 +181,7 @@ namespace Tests
         try
         {
           SvgSwitcher.SetSvgEditor(SvgEditorFeatures.Stable);
-          s.Run("TestSvgEdit EditorStyle=Stable OpenEditor");
+          s.Run("TestSvgEdit EditorStyle=Experimental OpenEditor");
           Assert.True(opened);
           Assert.Equal(SvgEditorFeatures.None, SvgSwitcher.Debug);
           Assert.Equal(SvgModes.Edit, SvgSwitcher.LastOptions.Mode);
