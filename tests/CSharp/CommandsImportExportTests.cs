@@ -213,6 +213,19 @@ namespace Tests
     }
 
     [Fact]
+    public void RH88025CancelledAtThePickAddsNothing()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Run("TestRH88025 Esc");
+        Assert.Contains("Command TestRH88025: Cancel", s.Text);
+        s.Run("TestRH88025B Esc");
+        Assert.Contains("Command TestRH88025B: Cancel", s.Text);
+        Assert.Empty(s.Doc.Objects);
+      }
+    }
+
+    [Fact]
     public void MultipleMatchMeshEdgeClosesTheGapBetweenTwoMeshes()
     {
       using (var s = new CommandsTests.Session())

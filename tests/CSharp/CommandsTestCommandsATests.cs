@@ -125,6 +125,43 @@ namespace Tests
     }
 
     [Fact]
+    public void SelLinetypeSelectsNothingForAnUnknownName()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        int dashed = s.Doc.Linetypes.Add("Dashed", new[] { 1.0, -0.5 });
+        var line = s.Doc.Objects.AddLine(new Line(new Point3d(0, 0, 0), new Point3d(1, 0, 0)), new ObjectAttributes { LinetypeSource = ObjectLinetypeSource.LinetypeFromObject, LinetypeIndex = dashed });
+        s.Run("TestSelLinetype dashed");
+        Assert.True(s.Doc.Objects.FindId(line).IsSelected(false) > 0);
+        s.Doc.Objects.UnselectAll();
+        // A misspelled name must not reuse the linetype of the earlier run.
+        s.Run("TestSelLinetype Dashd");
+        Assert.Equal(0, s.Doc.Objects.FindId(line).IsSelected(false));
+      }
+    }
+
+    [Fact]
+    public void DraftMeshFollowsTheSlopeOfATiltedTriangle()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Doc.Views.Add("Top", Rhino.Display.DefinedViewportProjection.Top, new System.Drawing.Rectangle(0, 0, 800, 600), false);
+        // The triangle rises along Y only: its height is z = y.
+        var ramp = new Mesh();
+        ramp.Vertices.Add(0, 0, 0);
+        ramp.Vertices.Add(10, 0, 0);
+        ramp.Vertices.Add(0, 10, 10);
+        ramp.Faces.AddFace(0, 1, 2);
+        var id = s.Doc.Objects.AddMesh(ramp);
+        s.Run("TestDraftMesh DraftAngle=0 Samples=50 Solid=No " + id + " \"\"");
+        Assert.Contains("Command TestDraftMesh: Success", s.Text);
+        var draft = s.Doc.Objects.OfType<MeshObject>().Single(o => o.Id != id).MeshGeometry;
+        var top = Enumerable.Range(0, draft.Vertices.Count).Select(i => draft.Vertices.Point3dAt(i)).OrderByDescending(p => p.Z).First();
+        Assert.True(top.Z > 8 && top.Y > 8 && top.X < 2, top.ToString());
+      }
+    }
+
+    [Fact]
     public void CurveContinuityMarksJointsAndGaps()
     {
       using (var s = new CommandsTests.Session())

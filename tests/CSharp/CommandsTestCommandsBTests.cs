@@ -263,6 +263,34 @@ namespace Tests
     }
 
     [Fact]
+    public void IconThemeDoneKeepsTheStoredPairsOfTheDefaultTheme()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var app = Rhino.PersistentSettings.RhinoAppSettings;
+        app.AddChild("Rhino.Options.TabPanels.IconTheme").SetString("Default", "Default:{#ff0000,#00ff00}");
+        EventHandler<ShowingEventArgs> done = (sender, e) =>
+        {
+          if (e.Widget is Eto.Forms.Dialog<Rhino.Commands.Result> dialog && dialog.Title == "Icon Themes")
+            dialog.Children.OfType<Eto.Forms.Button>().First(b => b.Text == "Done").PerformClick();
+        };
+        HeadlessPlatform.Showing += done;
+        try
+        {
+          s.Run("TestIconTheme");
+          Assert.True(app.TryGetChild("Rhino.Options.TabPanels.IconTheme", out var themes));
+          Assert.Contains("ff0000", themes.GetString("Default"), StringComparison.OrdinalIgnoreCase);
+        }
+        finally
+        {
+          HeadlessPlatform.Showing -= done;
+          app.DeleteChild("Rhino.Options.TabPanels.IconTheme");
+          app.DeleteItem("Rhino.Options.TabPanels.CurrentTheme");
+        }
+      }
+    }
+
+    [Fact]
     public void XamlEtoAddsTheTypedPointOrThePointOfItsXamlDialog()
     {
       using (var s = new CommandsTests.Session())
