@@ -130,6 +130,55 @@ namespace Tests
     }
 
     [Fact]
+    public void LinetypeImportReplacingAClashingLinetypeChangesThatLinetypeOnApply()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var rail = new Linetype { Name = "Rail" };
+        rail.SetSegments(new[] { 1.0, -1.0 });
+        s.Doc.Linetypes.Add(rail);
+        var file = Path.Combine(Path.GetTempPath(), "linetypes-" + Guid.NewGuid().ToString("N") + ".lin");
+        File.WriteAllText(file, "*Rail,other rails\nA,4,-2\n");
+        var page = DocumentPage(s.Doc, "Linetypes");
+        var vm = ViewModelOf(page.PageControl);
+        Drive(() => vm.GetType().GetMethod("ImportButtonCommand").Invoke(vm, new object[] { null }), file, "Yes", text => { });
+        Assert.True(page.OnApply());
+        Assert.Equal("4, -2", s.Doc.Linetypes.FindName("Rail").PatternString(true));
+        File.Delete(file);
+      }
+    }
+
+    [Fact]
+    public void DeletingTwoUsedLinetypesSetsTheObjectsOfBothByLayerOnApply()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var ids = new[] { "Dots", "Dashes" }.Select(name =>
+        {
+          var lt = new Linetype { Name = name };
+          lt.SetSegments(new[] { 1.0, -1.0 });
+          var attributes = new ObjectAttributes { LinetypeIndex = s.Doc.Linetypes.Add(lt), LinetypeSource = ObjectLinetypeSource.LinetypeFromObject };
+          return s.Doc.Objects.AddLine(new Rhino.Geometry.Line(0, 0, 0, 1, 0, 0), attributes);
+        }).ToArray();
+        var page = DocumentPage(s.Doc, "Linetypes");
+        var vm = ViewModelOf(page.PageControl);
+        EventHandler<ShowingEventArgs> yes = (sender, e) => { if (e.Widget == null) e.Result = Eto.Forms.DialogResult.Yes; };
+        HeadlessPlatform.Showing += yes;
+        try
+        {
+          foreach (var name in new[] { "Dots", "Dashes" })
+          {
+            vm.GetType().GetProperty("SelectedGridViewIndex").SetValue(vm, Array.IndexOf(Names(vm, "LineTypeCollection"), name));
+            vm.GetType().GetMethod("DeleteButtonCommand").Invoke(vm, null);
+          }
+        }
+        finally { HeadlessPlatform.Showing -= yes; }
+        Assert.True(page.OnApply());
+        Assert.All(ids, id => Assert.Equal(-1, s.Doc.Objects.FindId(id).Attributes.LinetypeIndex));
+      }
+    }
+
+    [Fact]
     public void HatchImportAddsTheFilesNewPatternsAndCancelOnAClashImportsNothing()
     {
       using (var s = new CommandsTests.Session())

@@ -64,6 +64,27 @@ namespace Tests
       }
     }
     [Fact]
+    public void NamedSelectionsDeletesBothSelectedRowsOfOneSelection()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Doc.Objects.FindId(s.Doc.Objects.AddPoint(new Point3d(0, 0, 0))).Select(true);
+        s.Doc.Objects.FindId(s.Doc.Objects.AddLine(new Point3d(1, 0, 0), new Point3d(2, 0, 0))).Select(true);
+        s.Run("-NamedSelections Save Corner");
+        s.Run("NamedSelections");
+        var panel = Rhino.UI.Panels.GetPanel(Commands.UI.NamedSelectionsPanel.PanelId, s.Doc.RuntimeSerialNumber);
+        var vm = panel.GetType().GetProperty("ViewModel", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).GetValue(panel);
+        var rows = (Eto.Forms.TreeGridItemCollection)Get(vm, "TreeGridCollection");
+        var corner = Assert.Single(rows.OfType<Eto.Forms.TreeGridItem>());
+        Assert.Equal(2, corner.Children.Count);
+
+        // Both rows of the selection are deleted together: the selection goes with them.
+        vm.GetType().GetProperty("SelectedItems").SetValue(vm, corner.Children.ToArray());
+        Call(vm, "DeleteNamedSelectionButtonClick");
+        Assert.Empty(rows);
+      }
+    }
+    [Fact]
     public void LicensesPageListsNoLicenceWhileTheLicenceServiceRefuses()
     {
       using (var s = new CommandsTests.Session())
