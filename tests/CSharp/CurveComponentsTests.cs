@@ -40,6 +40,8 @@ namespace Tests
     const string Interpolate = "{2B2A4145-3DFF-41d4-A8DE-1EA9D29EEF33}";
     const string Circle3Pt = "{47886835-E3FF-4516-A3ED-1B419F055464}";
     const string TangentsEx = "{D6D68C93-D00F-4cd5-BA89-903C7F6BE64C}";
+    const string TangentsIn = "{E0168047-C46A-48c6-8595-2FB3D8574F23}";
+    const string BezierSpan = "{30CE59CE-22A1-49ee-9E21-E6D16B3684A8}";
 
     static readonly LineCurve Line10 = new LineCurve(new Point3d(0, 0, 0), new Point3d(10, 0, 0));
     // BiArc is used directly: the library must be loaded by the component server first.
@@ -372,6 +374,62 @@ namespace Tests
       // Without either tangent there is nothing to solve.
       Assert.False(CurveComponents.BiArc.Solve(a, Vector3d.Zero, b, Vector3d.Zero, out _, out _, out curve));
       Assert.Null(curve);
+    }
+
+    [Fact]
+    public void BiArcWithBothTangentsAlongTheChordIsTheStraightLine()
+    {
+      Point3d a = new Point3d(0, 0, 0), b = new Point3d(10, 0, 0);
+      var t = new Vector3d(1, 0, 0);
+      Assert.True(CurveComponents.BiArc.Solve(a, t, b, t, out _, out _, out var curve));
+      var line = Assert.IsType<LineCurve>(curve);
+      Assert.Equal(0.0, line.PointAtStart.DistanceTo(a), 9);
+      Assert.Equal(0.0, line.PointAtEnd.DistanceTo(b), 9);
+    }
+
+    [Fact]
+    public void BezierSpanArrivesAtItsEndAlongTheEndTangent()
+    {
+      var c = Solve(BezierSpan, new Point3d(0, 0, 0), new Vector3d(0, 3, 0), new Point3d(10, 0, 0), new Vector3d(0, -3, 0));
+      var span = (Curve)Values(c, 0).Single();
+      Assert.True(span.TangentAtStart * new Vector3d(0, 1, 0) > 0.999);
+      Assert.True(span.TangentAtEnd * new Vector3d(0, -1, 0) > 0.999);
+      Assert.True(span.PointAt(span.Domain.Mid).Y > 0);
+    }
+
+    [Fact]
+    public void TangentLinesRefuseACircleBelowThePlaneOfTheOther()
+    {
+      foreach (var id in new[] { TangentsEx, TangentsIn })
+      {
+        var below = Solve(id, new Circle(Plane.WorldXY, 1), new Circle(new Point3d(5, 0, -2), 1));
+        Assert.Empty(Values(below, 0));
+        Assert.Equal("Input circles must be co-planar", Messages(below, GH_RuntimeMessageLevel.Error));
+      }
+    }
+
+    [Fact]
+    public void CageMorphsCarryAPointOnTheCageWithTheCage()
+    {
+      var cage = Mesh.CreateFromBox(new BoundingBox(new Point3d(0, 0, 0), new Point3d(4, 4, 4)), 1, 1, 1);
+      cage.Faces.ConvertQuadsToTriangles();
+      var target = cage.DuplicateMesh();
+      target.Transform(Transform.Scale(Point3d.Origin, 2));
+      // Each vertex lies on a different face of the cage.
+      var onCage = new Mesh();
+      onCage.Vertices.Add(1, 1, 4);
+      onCage.Vertices.Add(4, 3, 1);
+      onCage.Vertices.Add(2, 0, 3);
+      onCage.Faces.AddFace(0, 1, 2);
+      var expected = new[] { new Point3d(2, 2, 8), new Point3d(8, 6, 2), new Point3d(4, 0, 6) };
+
+      var serial = ((Mesh)Values(Solve(CageMorph, onCage, cage, target), 0).Single()).Vertices.ToPoint3dArray();
+      var objects = ((Mesh)Values(Solve(MorphObjects, onCage, cage, target), 0).Single()).Vertices.ToPoint3dArray();
+      for (int i = 0; i < expected.Length; i++)
+      {
+        Assert.Equal(0.0, serial[i].DistanceTo(expected[i]), 6);
+        Assert.Equal(0.0, objects[i].DistanceTo(expected[i]), 6);
+      }
     }
 
     static System.Collections.Generic.IEnumerable<System.Windows.Forms.Control> Descendants(System.Windows.Forms.Control root)

@@ -51,6 +51,20 @@ namespace Tests
     }
 
     [Fact]
+    public void AnEntryReadBackWithoutKeywordsTakesNewOnes()
+    {
+      var entry = Entry("Alpha Mesh", "ann", Color.Red);
+      entry.Project.Keywords.Clear();
+      var chunk = new GH_IO.Serialization.GH_LooseChunk("Entry");
+      Assert.True(entry.Write(chunk));
+      var read = new SwarmEntry();
+      read.Read(chunk);
+      Assert.Equal("Alpha Mesh", read.Project.Name);
+      read.Project.Keywords.Add("curve");
+      Assert.Equal(new[] { "curve" }, read.Project.Keywords);
+    }
+
+    [Fact]
     public void BrowserAddsSortsAndCachesEntries()
     {
       var saved = new[] { "XDG_CONFIG_HOME", "XDG_DATA_HOME" }.ToDictionary(k => k, Environment.GetEnvironmentVariable);
