@@ -88,7 +88,6 @@ namespace Commands.Commands
       vm.ResetSurfaces();
       doc?.Views?.Redraw();
 
-      getrc = GetResult.NoResult;
       int density_index = -1, untwist_index = -1, add_index = -1, curvature_index = -1;
       var density_option = new OptionInteger(vm.RulingDensity, true, 2);
       var curvature_option = new OptionToggle(curvaturedisplay, LOC.COMMANDOPTIONVALUE("No"), LOC.COMMANDOPTIONVALUE("Yes"));

@@ -963,7 +963,6 @@ namespace Commands.ViewModels
       nsParent.NamedSelection.ItemCount = 0;
       if (nsParent.NamedSelection.StandardObjectTypes.Any())
       {
-        var insert_index = 0;
         foreach (var StandardObject in nsParent.NamedSelection.StandardObjectTypes.Where(c =>
                    c.ObjectsMap.Any(j => !j.Value.IsDeleted)))
         {
@@ -978,7 +977,6 @@ namespace Commands.ViewModels
             },
           });
           nsParent.NamedSelection.ItemCount += StandardObject.ObjectsMap.Count(c => !c.Value.IsDeleted);
-          insert_index++;
         }
       }
 
@@ -999,7 +997,6 @@ namespace Commands.ViewModels
 
       if (nsParent.NamedSelection.SubObjects.Any())
       {
-        var insert_index = 0;
         foreach (var SubObject in nsParent.NamedSelection.SubObjects.Where(c =>
                    c.SubObjectChildren.Any(j => !j.IsDeleted)))
         {
@@ -1014,7 +1011,6 @@ namespace Commands.ViewModels
             },
           });
           nsParent.NamedSelection.ItemCount += SubObject.SubObjectChildren.Count(c => !c.IsDeleted);
-          insert_index++;
         }
       }
 
