@@ -132,11 +132,14 @@ namespace Tests
     }
 
     [Fact]
-    public void ResetFactoryResetBacksUpAndClearsTheDataFolderAndStopsSettingsWriteOut()
+    public void ResetFactoryResetBacksUpAndClearsTheDataFolderKeepsTheLicenceCacheAndStopsSettingsWriteOut()
     {
       var data = FileSettings.GetDataFolder(true);
       var marker = Path.Combine(data, "h3-" + Path.GetRandomFileName() + ".xml");
       File.WriteAllText(marker, "<settings/>");
+      var cache = Path.Combine(data, "ra_cache.txt");
+      var hadCache = File.Exists(cache);
+      if (!hadCache) File.WriteAllText(cache, "licence cache");
       var root = FileSettings.GetRootFolder(true);
       var before = Directory.GetDirectories(root).ToList();
       string restart = null;
@@ -160,6 +163,7 @@ namespace Tests
         }
         Assert.Equal("You must restart Rhino to finish resetting", restart);
         Assert.False(File.Exists(marker));
+        Assert.True(File.Exists(cache));
         Assert.True(PersistentSettings.RhinoAppSettings.ResettingDontWrite);
         var backup = Assert.Single(Directory.GetDirectories(root).Except(before));
         Assert.Contains("_backup_", backup);
@@ -170,51 +174,6 @@ namespace Tests
         HeadlessPlatform.Showing -= answer;
         PersistentSettings.RhinoAppSettings.ResettingDontWrite = false;
         // Put the data folder back as it was for the other tests.
-        foreach (var backup in Directory.GetDirectories(root).Except(before))
-        {
-          foreach (var file in Directory.GetFiles(backup, "*", SearchOption.AllDirectories))
-          {
-            var target = Path.Combine(data, file.Substring(backup.Length + 1));
-            Directory.CreateDirectory(Path.GetDirectoryName(target));
-            if (!File.Exists(target)) File.Copy(file, target);
-          }
-          Directory.Delete(backup, true);
-        }
-        File.Delete(marker);
-      }
-    }
-
-    [Fact]
-    public void ResetFactoryResetKeepsTheLicenceCacheInTheDataFolder()
-    {
-      var data = FileSettings.GetDataFolder(true);
-      var marker = Path.Combine(data, "h3-" + Path.GetRandomFileName() + ".xml");
-      File.WriteAllText(marker, "<settings/>");
-      var cache = Path.Combine(data, "ra_cache.txt");
-      var hadCache = File.Exists(cache);
-      if (!hadCache) File.WriteAllText(cache, "licence cache");
-      var root = FileSettings.GetRootFolder(true);
-      var before = Directory.GetDirectories(root).ToList();
-      EventHandler<ShowingEventArgs> answer = (sender, e) =>
-      {
-        if (e.Widget is Rhino.UI.Forms.CommandDialog dialog)
-        {
-          dialog.Children.OfType<CheckBox>().Single(c => c.Text.StartsWith("Factory reset")).Checked = true;
-          dialog.OkButton.PerformClick();
-        }
-      };
-      HeadlessPlatform.Showing += answer;
-      try
-      {
-        using (var s = new CommandsTests.Session())
-          s.Run("Reset");
-        Assert.True(File.Exists(cache));
-        Assert.False(File.Exists(marker));
-      }
-      finally
-      {
-        HeadlessPlatform.Showing -= answer;
-        PersistentSettings.RhinoAppSettings.ResettingDontWrite = false;
         foreach (var backup in Directory.GetDirectories(root).Except(before))
         {
           foreach (var file in Directory.GetFiles(backup, "*", SearchOption.AllDirectories))
