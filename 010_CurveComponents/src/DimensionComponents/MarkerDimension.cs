@@ -3,6 +3,7 @@ using Rhino.DocObjects;
 using Rhino.Geometry;
 using System;
 using System.Collections.Generic;
+using System.Linq;
 
 namespace DimensionComponents
 {
@@ -39,8 +40,8 @@ namespace DimensionComponents
                 att = doc.CreateDefaultAttributes();
 
             // Index 1 relies on the arrow being added before the text; with blank text there is no
-            // second part and this cast fails.
-            string text = (this._parts[1] as RotatingText3D).Text;
+            // second part and the leader gets empty text.
+            string text = (this._parts.ElementAtOrDefault(1) as RotatingText3D)?.Text ?? string.Empty;
             Plane plane = Plane.WorldXY;
             // Turns the world plane so its X axis follows the leader, then moves its origin to the
             // leader start so the first point maps to (0,0).
