@@ -519,6 +519,7 @@ namespace JalleZa.Api {
             RangeValue result = null;
             foreach (var rangeValue in rangeValues)
             {
+                if (rangeValue == null) continue;
                 if (result == null)
                 {
                     result = new RangeValue(rangeValue);
