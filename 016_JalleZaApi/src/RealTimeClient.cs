@@ -16,6 +16,7 @@ namespace JalleZa.Api
 	public class RealTimeClient : IDisposable
 	{
 		private IHubConnectionUpdater _connectionIdUpdater;
+		private volatile bool _stopRequested;
 		public event OctaCoreEvent<StringMessage> Undefined;
 		public event OctaCoreEvent<VoidMessage> ProjectCreated;
 		public event OctaCoreEvent<VoidMessage> ProjectUpdated;
@@ -528,17 +529,28 @@ namespace JalleZa.Api
 		}
 
 		/// <summary>
-		/// Runs when the connection closes for good, including after an explicit Disconnect, so a
-		/// stop is followed by a restart after the random delay. If StartAsync throws, the status
-		/// stays Connecting.
+		/// Runs when the connection closes for good. After an explicit Disconnect it stays closed;
+		/// otherwise it restarts after the random delay, retrying until a start succeeds.
 		/// </summary>
 		private async Task SocketClient_OnClosedAsync(Exception arg)
 		{
 			UpdateStatus(ConnectionStatus.Disconnected);
-			// A new Random is created for each close.
-			await Task.Delay(new Random().Next(RandomDelayMin, RandomDelayMax));
-			UpdateStatus(ConnectionStatus.Connecting);
-			await HubConnection.StartAsync();
+			while (true)
+			{
+				// A new Random is created for each attempt.
+				await Task.Delay(new Random().Next(RandomDelayMin, RandomDelayMax));
+				if (_stopRequested || HubConnection.State != HubConnectionState.Disconnected) return;
+				UpdateStatus(ConnectionStatus.Connecting);
+				try
+				{
+					await HubConnection.StartAsync();
+					break;
+				}
+				catch (Exception)
+				{
+					UpdateStatus(ConnectionStatus.Disconnected);
+				}
+			}
 			// Re-sends the new connection id, because the server gives a fresh id on every start.
 			UpdateConnectionId();
 			UpdateStatus(ConnectionStatus.Connected);
@@ -601,6 +613,7 @@ namespace JalleZa.Api
 
 		public async Task ConnectAsync(System.Threading.CancellationToken token = default)
 		{
+			_stopRequested = false;
 			UpdateStatus(ConnectionStatus.Connecting);
 			// If StartAsync throws or is cancelled, the status stays Connecting.
 			await HubConnection.StartAsync(token);
@@ -620,12 +633,13 @@ namespace JalleZa.Api
 
 		public void Disconnect()
 		{
-			// Blocks until the stop completes. This still fires Closed, which schedules the
-			// automatic restart.
+			// Blocks until the stop completes. This still fires Closed, which does not restart
+			// the connection.
 			DisconnectAsync().GetAwaiter().GetResult();
 		}
 		public Task DisconnectAsync(System.Threading.CancellationToken token = default)
 		{
+			_stopRequested = true;
 			return HubConnection.StopAsync(token);
 		}
 
@@ -696,6 +710,7 @@ namespace JalleZa.Api
 		/// </summary>
 		public void Dispose()
 		{
+			_stopRequested = true;
 			var task = HubConnection.DisposeAsync();
 			task.GetAwaiter().GetResult();
 		}
