@@ -435,9 +435,9 @@ namespace Rhino.Runtime.Code.Serialization.Json
 
     protected DateTime ReadDateTimeValue(JsonElement element)
     {
-      // Parsed with the current culture, so the same text can read differently on machines with
-      // other regional settings. A JSON null gives a null string, which makes Parse throw.
-      return DateTime.Parse(element.GetString());
+      // Round-trip text keeps its Kind and reads the same under any culture; other text is parsed
+      // with the current culture. A JSON null gives a null string, which makes Parse throw.
+      return DateTime.Parse(element.GetString(), System.Globalization.CultureInfo.CurrentCulture, System.Globalization.DateTimeStyles.RoundtripKind);
     }
 
     protected DateTime[] ReadDateTimeArrayValue(JsonElement element)

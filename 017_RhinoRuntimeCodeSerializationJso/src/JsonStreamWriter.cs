@@ -139,8 +139,8 @@ namespace Rhino.Runtime.Code.Serialization.Json
           return;
         }
 
-        // DateTime and Version are written with ToString, so the output follows the current
-        // culture's format for dates.
+        // DateTime and Version are written as text: dates in the round-trip format, versions with
+        // ToString.
         if (typeof(DateTime).IsAssignableFrom(type) || typeof(Version).IsAssignableFrom(type))
         {
           m_writer.WriteReprArrayValue(array);
@@ -257,7 +257,7 @@ namespace Rhino.Runtime.Code.Serialization.Json
 
     protected void WriteReprValue<T>(T value)
     {
-      m_writer.WriteStringValue(value.ToString());
+      m_writer.WriteStringValue(value is DateTime date ? date.ToString("o", System.Globalization.CultureInfo.InvariantCulture) : value.ToString());
     }
 
     protected void WriteValue<T>(T value)

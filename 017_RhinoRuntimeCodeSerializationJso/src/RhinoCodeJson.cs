@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Reflection;
 using System.Text.Json;
 using System.Text.Json.Serialization;
@@ -251,11 +252,11 @@ namespace Rhino.Runtime.Code.Serialization.Json
             return list.ToArray();
         }
         /// <summary>
-        /// Parsed with the current culture, matching the culture-dependent ToString used by the
-        /// writer. Text written under one culture may not parse, or may parse to a different date,
-        /// under another.
+        /// Parsed with the current culture so older culture-dependent text still reads. The
+        /// round-trip text written by the writer parses the same under any culture and keeps its
+        /// Kind.
         /// </summary>
-        private DateTime _ReadDateTimeValue(JsonElement element) => DateTime.Parse(element.GetString());
+        private DateTime _ReadDateTimeValue(JsonElement element) => DateTime.Parse(element.GetString(), CultureInfo.CurrentCulture, DateTimeStyles.RoundtripKind);
         private DateTime[] _ReadDateTimeArray(JsonElement element)
         {
             var list = new List<DateTime>();
@@ -329,9 +330,8 @@ namespace Rhino.Runtime.Code.Serialization.Json
         private readonly Utf8JsonWriter _writer;
         private readonly JsonSerializerOptions _options;
         /// <summary>
-        /// Set once any value goes through _WriteValue, so that Dispose does not add an empty
-        /// object after a bare value. Writes that call _writer directly (enum, array helpers) never
-        /// set it.
+        /// Set once any value is written, so that Dispose does not add an empty object after a bare
+        /// value.
         /// </summary>
         private bool _value;
         /// <summary>
@@ -401,6 +401,7 @@ namespace Rhino.Runtime.Code.Serialization.Json
             foreach (var value in array)
                 WriteUri(value);
             _writer.WriteEndArray();
+            _value = true;
         }
         /// <summary>
         /// Lower-cased so identifiers are written in one consistent form; Guid parsing ignores
@@ -413,18 +414,20 @@ namespace Rhino.Runtime.Code.Serialization.Json
             foreach (var value in array)
                 WriteGuid(value);
             _writer.WriteEndArray();
+            _value = true;
         }
         /// <summary>
-        /// The result uses the current culture and has no UTC offset, so the Kind and offset of the
-        /// value are lost on a round trip.
+        /// The round-trip format is written with the invariant culture, so fractional seconds and
+        /// the Kind of the value are kept.
         /// </summary>
-        public void WriteDateTime(DateTime value) => _WriteValue(value.ToString());
+        public void WriteDateTime(DateTime value) => _WriteValue(value.ToString("o", CultureInfo.InvariantCulture));
         public void WriteDateTimeArray(IEnumerable<DateTime> array)
         {
             _writer.WriteStartArray();
             foreach (var value in array)
                 WriteDateTime(value);
             _writer.WriteEndArray();
+            _value = true;
         }
         public void WriteVersion(Version value) => _WriteValue(value.ToString());
         public void WriteVersionArray(IEnumerable<Version> array)
@@ -433,6 +436,7 @@ namespace Rhino.Runtime.Code.Serialization.Json
             foreach (var value in array)
                 WriteVersion(value);
             _writer.WriteEndArray();
+            _value = true;
         }
         /// <summary>
         /// The display name from EnumValueNameAttribute replaces the member name when present. A
@@ -451,6 +455,7 @@ namespace Rhino.Runtime.Code.Serialization.Json
             }
 
             _writer.WriteStringValue(name);
+            _value = true;
         }
         public void WriteEnumArray<T>(IEnumerable<T> array) where T : struct, Enum
         {
@@ -458,6 +463,7 @@ namespace Rhino.Runtime.Code.Serialization.Json
             foreach (var value in array)
                 WriteEnum(value);
             _writer.WriteEndArray();
+            _value = true;
         }
         public void Write<T>(T value) where T : ISerializable => _WriteValue(value);
         public void WriteArray<T>(IEnumerable<T> array) where T : ISerializable => _WriteValue(array);
