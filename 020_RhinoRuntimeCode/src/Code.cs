@@ -90,8 +90,8 @@ namespace Rhino.Runtime.Code
 
       // The parameters are copied into new sets, so later edits to the clone's parameters do not
       // reach this code.
-      clone.Inputs                = CreateInputParamSet(Inputs);
-      clone.Outputs               = CreateOutputParamSet(Outputs);
+      clone.Inputs                = clone.CreateInputParamSet(Inputs);
+      clone.Outputs               = clone.CreateOutputParamSet(Outputs);
 
       return clone;
     }
@@ -158,10 +158,13 @@ namespace Rhino.Runtime.Code
     public virtual int CompareTo(ICode other)
     {
       if (other is null) return 1;
-      // A code without an explicit title sorts before any other, including another untitled one.
-      // The other side is compared by its effective Title.
+      // A code without an explicit title sorts before any titled one, and two untitled codes
+      // compare equal. Otherwise the other side is compared by its effective Title.
+      var otherUntitled = other is Code otherCode && string.IsNullOrEmpty(otherCode.m_setTitle);
       if (string.IsNullOrEmpty(m_setTitle))
-        return -1;
+        return otherUntitled ? 0 : -1;
+      if (otherUntitled)
+        return 1;
       return m_setTitle.CompareTo(other.Title);
     }
     public virtual bool Equals(Code other)
@@ -1372,6 +1375,7 @@ namespace Rhino.Runtime.Code
       {
         Inputs = CreateInputParamSet(GetParams(context.Inputs));
         Outputs = CreateOutputParamSet(GetParams(context.Outputs));
+        ExpireSignature();
       }
 
       // A default cache policy compiles on every run. Any other policy compiles only when the
@@ -3188,8 +3192,13 @@ namespace Rhino.Runtime.Code
         }
         public bool Set(IEnumerable<SourceCode> sources)
         {
+          var hadRefs = m_refs.Count > 0;
           m_refs.Clear();
-          return AddRange(sources);
+          if (AddRange(sources))
+            return true;
+          if (hadRefs)
+            OnSetChanged();
+          return hadRefs;
         }
         public bool Remove(SourceCode source)
         {

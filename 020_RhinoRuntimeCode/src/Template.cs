@@ -207,10 +207,10 @@ namespace Rhino.Runtime.Code
       {
         return 1;
       }
-      // An empty title sorts before any non-null code, even one whose title is also empty.
+      // An empty title sorts before any titled code, and equal to another untitled one.
       if (string.IsNullOrEmpty(Title))
       {
-        return -1;
+        return string.IsNullOrEmpty(other.Title) ? 0 : -1;
       }
       return Title.CompareTo(other.Title);
     }

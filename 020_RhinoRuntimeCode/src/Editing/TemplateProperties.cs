@@ -27,12 +27,12 @@ namespace Rhino.Runtime.Code.Editing
     #endregion signature
 
     /// <summary>
-    /// A null other sorts first. An empty Title makes this sort before any other.
+    /// A null other sorts first. An empty Title makes this sort before any titled other.
     /// </summary>
     public virtual int CompareTo(ICode other)
     {
       if (other == null) { return 1; }
-      if (string.IsNullOrEmpty(Title)) { return -1; }
+      if (string.IsNullOrEmpty(Title)) { return string.IsNullOrEmpty(other.Title) ? 0 : -1; }
 
       return Title.CompareTo(other.Title);
     }
