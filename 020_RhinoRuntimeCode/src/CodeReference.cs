@@ -39,7 +39,7 @@ namespace Rhino.Runtime.Code
         }
 
         /// <summary>
-        /// Parses the ToString form. More than two parts leaves Uri null and Position at Start
+        /// Parses the ToString form. An unparseable URI leaves Uri null and Position at Start
         /// rather than throwing, and an unparseable position keeps Start.
         /// </summary>
         public CodeReference(string repr)
@@ -47,9 +47,17 @@ namespace Rhino.Runtime.Code
             if (string.IsNullOrWhiteSpace(repr))
                 throw new ArgumentNullException(nameof(repr));
 
-            // A URI holding its own ':' (a scheme such as "file:") yields more than two parts and
-            // falls through unparsed.
-            var parts = repr.Split(SEPARATOR);
+            // The position follows the first ':' whose remainder parses as one, so a URI holding
+            // its own ':' (a scheme such as "file:") stays whole.
+            var parts = new[] { repr };
+            for (int i = repr.IndexOf(SEPARATOR); i >= 0; i = repr.IndexOf(SEPARATOR, i + 1))
+            {
+                if (TextPosition.TryParse(repr.Substring(i + 1), out _))
+                {
+                    parts = new[] { repr.Substring(0, i), repr.Substring(i + 1) };
+                    break;
+                }
+            }
             if (parts.Length == 1 || parts.Length == 2)
             {
                 var uri = parts[0].ToUri();
