@@ -215,10 +215,11 @@ namespace Rhino.Runtime.Code
         /// </summary>
         public virtual bool Remove(TItem item)
         {
+            bool removed;
             m_lock.EnterWriteLock();
             try
             {
-                m_items.Remove(item);
+                removed = m_items.Remove(item);
             }
             finally
             {
@@ -228,14 +229,19 @@ namespace Rhino.Runtime.Code
                 }
             }
 
+            if (!removed)
+            {
+                return false;
+            }
+
             OnItemRemoved(item);
 
             if (Events)
             {
                 CollectionChanged?.Invoke(this, new CollectionRemoveEventArgs<TItem>(item));
             }
-            // Returns true whether or not the item was present, and the hook and event fire in
-            // both cases.
+            // Returns true only when the item was present, and the hook and event fire only in
+            // that case.
             return true;
         }
 
