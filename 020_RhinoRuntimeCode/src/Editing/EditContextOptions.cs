@@ -126,12 +126,20 @@ namespace Rhino.Runtime.Code.Editing
 		}
 
 		/// <summary>
-		/// Two values count as equal when their hash codes match, so this must stay consistent with
+		/// Two values count as equal when every member matches, so this must stay consistent with
 		/// GetHashCode.
 		/// </summary>
 		public bool Equals(EditContextOptions other)
 		{
-			return GetHashCode() == other.GetHashCode();
+			return WhiteSpaces == other.WhiteSpaces
+				&& MiniMap == other.MiniMap
+				&& Diagnostics == other.Diagnostics
+				&& Formatting == other.Formatting
+				&& Hover == other.Hover
+				&& Completion == other.Completion
+				&& Folding == other.Folding
+				&& DiagnoseOptions.Equals(other.DiagnoseOptions)
+				&& FormatOptions.Equals(other.FormatOptions);
 		}
 
 		public override bool Equals(object obj)

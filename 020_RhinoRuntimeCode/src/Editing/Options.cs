@@ -129,14 +129,14 @@ namespace Rhino.Runtime.Code.Editing
 
     #region Equality Members
     /// <summary>
-    /// Compares to instances of this class based on Hashcodes.
+    /// Compares to instances of this class member by member.
     /// </summary>
     /// <param name="l">Left hand side</param>
     /// <param name="r">Right hand side</param>
     /// <returns></returns>
     public static bool operator ==(EditContextFormatOptions l, EditContextFormatOptions r) => l.Equals(r);
     /// <summary>
-    /// Compares to instances of this class based on Hashcodes.
+    /// Compares to instances of this class member by member.
     /// </summary>
     /// <param name="l">Left hand side</param>
     /// <param name="r">Right hand side</param>
@@ -194,7 +194,7 @@ namespace Rhino.Runtime.Code.Editing
     };
 
     /// <inheritdoc />
-    public bool Equals(EditContextFormatOptions other) => GetHashCode() == other.GetHashCode();
+    public bool Equals(EditContextFormatOptions other) => TabSize == other.TabSize && IndentWithSpaces == other.IndentWithSpaces && TrailingWhitespace == other.TrailingWhitespace && InsertFinalNewline == other.InsertFinalNewline && TrimFinalNewline == other.TrimFinalNewline;
 
     /// <inheritdoc />
     public override bool Equals(object obj) => obj is EditContextFormatOptions c && Equals(c);
