@@ -64,8 +64,8 @@ namespace Rhino.Runtime.Code.Environments
 			if (extract.Success)
 			{
 				// The archive is unpacked into a folder under the temp directory named after
-				// ResourceKey.
-				string extractTo = Path.Combine(Path.GetTempPath(), ResourceKey);
+				// ResourceKey without its extension.
+				string extractTo = Path.Combine(Path.GetTempPath(), Path.GetFileNameWithoutExtension(ResourceKey));
 				return ExtractZipTo(extract.Value, extractTo, deleteZipAfterExtract);
 			}
 			return new PackageExtractZipResult(extract);
