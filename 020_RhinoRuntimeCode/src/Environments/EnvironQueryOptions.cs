@@ -102,12 +102,14 @@ namespace Rhino.Runtime.Code.Environments
     }
 
     /// <summary>
-    /// Equality is decided by hash alone, so two different option sets whose hashes collide count
-    /// as equal. Null is hashed as -1, which keeps false (0) apart from null.
+    /// Equality compares each option value, treating null as distinct from any set value.
+    /// Null is hashed as -1, which keeps false (0) apart from null.
     /// </summary>
     public bool Equals(EnvironQueryOptions other)
     {
-      return GetHashCode() == other.GetHashCode();
+      return IncludePreRelease == other.IncludePreRelease
+          && IncludeYanked == other.IncludeYanked
+          && Limit == other.Limit;
     }
 
     public override bool Equals(object obj)
