@@ -132,7 +132,9 @@ namespace Rhino.Runtime.Code.Environments
       if (PackageSpec.VersionCompareRule.Equals != spec.CompareRule)
       {
         // Blocks on the version query, even inside this async method.
-        var availVers = Task.Run(() => findPkgRes.GetAllVersionsAsync(pkgId.Id, new SourceCacheContext(), NullLogger.Instance, CancellationToken.None)).GetAwaiter().GetResult();
+        IEnumerable<NuGetVersion> availVers;
+        using (var versCache = new SourceCacheContext())
+          availVers = Task.Run(() => findPkgRes.GetAllVersionsAsync(pkgId.Id, versCache, NullLogger.Instance, CancellationToken.None)).GetAwaiter().GetResult();
 
         // If the feed lists no versions, the requested version is kept as is. First() throws when
         // no version meets a "newer than" rule.
@@ -140,13 +142,13 @@ namespace Rhino.Runtime.Code.Environments
           switch (spec.CompareRule)
           {
             case PackageSpec.VersionCompareRule.Any:
-              pkgId = new PackageIdentity(pkgId.Id, availVers.OrderByDescending(v => v.Version).First());
+              pkgId = new PackageIdentity(pkgId.Id, availVers.OrderByDescending(v => v).First());
               break;
             case PackageSpec.VersionCompareRule.NewerThanOrEquals:
-              pkgId = new PackageIdentity(pkgId.Id, availVers.Where(v => v >= spec.NuGetVersion).OrderByDescending(v => v.Version).First());
+              pkgId = new PackageIdentity(pkgId.Id, availVers.Where(v => v >= spec.NuGetVersion).OrderByDescending(v => v).First());
               break;
             case PackageSpec.VersionCompareRule.NewerThan:
-              pkgId = new PackageIdentity(pkgId.Id, availVers.Where(v => v > spec.NuGetVersion).OrderByDescending(v => v.Version).First());
+              pkgId = new PackageIdentity(pkgId.Id, availVers.Where(v => v > spec.NuGetVersion).OrderByDescending(v => v).First());
               break;
             default:
               throw new System.Exception($"Can not find package matching {spec.Id}{PackageSpec.GetCompareRuleString(spec.CompareRule)}{spec.NuGetVersion}");
@@ -157,8 +159,9 @@ namespace Rhino.Runtime.Code.Environments
       {
         // The download writes the package into the environ's packages folder, which later lookups
         // scan.
-        var pkgDownload = await pkgResources.GetDownloadResourceResultAsync(pkgId, new PackageDownloadContext(new SourceCacheContext() { DirectDownload = false }), nugetPath, NullLogger.Instance, CancellationToken.None);
-        return new NugetPackage(new NuspecReader(pkgDownload.PackageReader.GetNuspecFile()));
+        using (var cacheContext = new SourceCacheContext() { DirectDownload = false })
+        using (var pkgDownload = await pkgResources.GetDownloadResourceResultAsync(pkgId, new PackageDownloadContext(cacheContext), nugetPath, NullLogger.Instance, CancellationToken.None))
+          return new NugetPackage(new NuspecReader(pkgDownload.PackageReader.GetNuspecFile()));
       }
     }
 
