@@ -47,7 +47,9 @@ namespace Rhino.Runtime.Code.Environments
       var fileName = Path.Combine(pkgPath, $"{id}.{Version}.nupkg");
 
       // Get all the libraries in the nuget package
-      var libGroups = new PackageArchiveReader(fileName).GetLibItems();
+      List<FrameworkSpecificGroup> libGroups;
+      using (var reader = new PackageArchiveReader(fileName))
+        libGroups = reader.GetLibItems().ToList();
 
       // Find the framework group that is compatible with processing code
       var netFwLibs = libGroups.Where(fw => fw.TargetFramework.Framework == ".NETFramework"
