@@ -360,7 +360,7 @@ namespace Rhino.Runtime.Code.Environments
                 compareRule = VersionCompareRule.OlderThan;
                 return true;
             }
-            else if (!string.IsNullOrEmpty(spec))
+            else if (!string.IsNullOrEmpty(spec) && !spec.Contains(RULE_EXACT) && !spec.Contains(RULE_NEWER) && !spec.Contains(RULE_OLDER))
             {
                 id = spec;
                 compareRule = VersionCompareRule.Exact;
