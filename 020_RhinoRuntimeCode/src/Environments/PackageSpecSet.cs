@@ -48,7 +48,10 @@ namespace Rhino.Runtime.Code.Environments
 
                 // The MD5 bytes are decoded as UTF-8 text rather than hex, so the result is only
                 // usable for comparison, not display.
-                return Encoding.UTF8.GetString(s_hasher.ComputeHash(Encoding.UTF8.GetBytes(sb.ToString())));
+                lock (s_hasher)
+                {
+                    return Encoding.UTF8.GetString(s_hasher.ComputeHash(Encoding.UTF8.GetBytes(sb.ToString())));
+                }
             }
         }
         #endregion Properties
