@@ -53,7 +53,7 @@ namespace Rhino.Runtime.Code.Environments
             if (minor < 0) { return $"{spec}.*"; } // Any minor version of a given stable major release
             spec += $".{minor}";
 
-            if (patch < 0) { return $"{spec}.*"; } // Any patch of a given stable minor release
+            if (patch < 0) { return string.IsNullOrWhiteSpace(prerelease) ? $"{spec}.*" : $"{spec}.*-{prerelease}"; } // Any patch of a given stable minor release
             spec += $".{patch}";
 
             // A "*" prerelease ends the string and drops any build: (1,2,3,"*",7) gives "1.2.3-*".
@@ -599,7 +599,7 @@ namespace Rhino.Runtime.Code.Environments
                     var matchingmajor = Major <= -1 || version.Major == Major;
                     var matchingminor = Minor <= -1 || version.Minor == Minor;
                     var matchingpatch = Patch <= -1 || version.Patch == Patch;
-                    var matchingprerelease = string.IsNullOrWhiteSpace(PreRelease) || version.PreRelease.Equals(PreRelease, StringComparison.InvariantCultureIgnoreCase);
+                    var matchingprerelease = string.IsNullOrWhiteSpace(PreRelease) || (PreRelease == "*" && version.HasPreRelease) || version.PreRelease.Equals(PreRelease, StringComparison.InvariantCultureIgnoreCase);
                     var matchingbuild = Build <= -1 || version.Build == Build;
 
                     return matchingmajor && matchingminor && matchingpatch && matchingprerelease && matchingbuild;
