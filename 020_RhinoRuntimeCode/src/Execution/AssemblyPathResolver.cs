@@ -18,7 +18,9 @@ namespace Rhino.Runtime.Code.Execution
 
       // Matching is by simple assembly name, so a full path or a .dll suffix still finds the
       // loaded assembly.
-      var name = Path.GetFileNameWithoutExtension(key);
+      var name = Path.GetFileName(key);
+      if (name.EndsWith(".dll", StringComparison.OrdinalIgnoreCase) || name.EndsWith(".exe", StringComparison.OrdinalIgnoreCase))
+        name = Path.GetFileNameWithoutExtension(name);
 
       var enabled = AppDomain.CurrentDomain.GetAssemblies();
       var loaded = enabled.FirstOrDefault(a => a.GetName().Name == name);
