@@ -210,8 +210,8 @@ namespace Rhino.Runtime.Code.Execution
             TargetFramework = framework;
             BuildKind = options.BuildKind;
             // Framework and BuildKind are assigned first because GetCompileGuards reads them. NET*
-            // guards from the old options are dropped, except the shared NETSTANDARD and
-            // NETFRAMEWORK instances, and the new framework's guards are added. DEBUG, OS and user
+            // guards from the old options are dropped, except the shared NETSTANDARD or
+            // NETFRAMEWORK instance matching the new framework, and the new framework's guards are added. DEBUG, OS and user
             // guards carry over, and the set collapses duplicates by identifier.
             CompileGuards = new CompileGuardCollection(SkipNETCompileGuards(options.CompileGuards).Concat(GetCompileGuards()));
             Options = new ContextOptions(options.Options);
@@ -309,7 +309,7 @@ namespace Rhino.Runtime.Code.Execution
         }
 
         /// <summary>
-        /// Skips any compile guards that start with NET (i.e. NETCOREAPP, NETCORE, NETSTANDARD, NETFRAMEWORK), unless the guard is <see cref="DEFINE_RUNTIME_NETSTANDARD"/> or <see cref="DEFINE_RUNTIME_NETFRAMEWORK"/>.
+        /// Skips any compile guards that start with NET (i.e. NETCOREAPP, NETCORE, NETSTANDARD, NETFRAMEWORK), unless the guard is <see cref="DEFINE_RUNTIME_NETSTANDARD"/> or <see cref="DEFINE_RUNTIME_NETFRAMEWORK"/> and matches the current <see cref="TargetFramework"/>.
         /// </summary>
         /// <param name="guards">The guards to process</param>
         protected IEnumerable<CompileGuard> SkipNETCompileGuards(IEnumerable<CompileGuard> guards)
@@ -318,8 +318,8 @@ namespace Rhino.Runtime.Code.Execution
             // instance, whereas an equal identifier created elsewhere, or the NET guard, which is
             // built anew on each read, is dropped. Platform guards whose identifier starts with
             // NET are dropped as well.
-            return guards.Where(g => ReferenceEquals(g, DEFINE_RUNTIME_NETSTANDARD) || 
-                                     ReferenceEquals(g, DEFINE_RUNTIME_NETFRAMEWORK) || 
+            return guards.Where(g => (ReferenceEquals(g, DEFINE_RUNTIME_NETSTANDARD) && TargetFramework.Kind == TargetFramework.Kinds.NETStandard) || 
+                                     (ReferenceEquals(g, DEFINE_RUNTIME_NETFRAMEWORK) && TargetFramework.Kind == TargetFramework.Kinds.NETFramework) || 
                                      !g.Identifier.StartsWith("NET"));
         }
     }
