@@ -63,31 +63,34 @@ namespace Rhino.Runtime.Code.Execution
         }
 
         /// <summary>
-        /// Blank or whitespace input throws ArgumentNullException. Input is split on ':' and only
-        /// one or two parts are parsed. Any other count, or an unparsable uri, leaves the defaults
-        /// in place without throwing.
+        /// Blank or whitespace input throws ArgumentNullException. Input is split at the first ':'
+        /// that leaves a uri before it and a position after it; otherwise the whole input is read as
+        /// a uri. An unparsable uri leaves the defaults in place without throwing.
         /// </summary>
         public CodeReference(string repr)
         {
             if (string.IsNullOrWhiteSpace(repr))
                 throw new ArgumentNullException(nameof(repr));
             
-            string[] components = repr.Split(new[] { SEPARATOR });
-
-            if (components.Length is 1 or 2)
+            for (int i = repr.IndexOf(SEPARATOR); i >= 0; i = repr.IndexOf(SEPARATOR, i + 1))
             {
-                Uri? uri = components[0].ToUri();
-
-                if (uri is not null)
+                if (TextPosition.TryParse(repr.Substring(i + 1), out TextPosition? position))
                 {
-                    Uri = uri;
-
-                    // An unparsable position is ignored and Position stays at TextPosition.Start.
-                    if (components.Length is 2 && TextPosition.TryParse(components[1], out TextPosition? position))
+                    Uri? head = repr.Substring(0, i).ToUri();
+                    if (head is not null)
                     {
+                        Uri = head;
                         Position = position;
+                        return;
                     }
                 }
+            }
+
+            // An unparsable position is ignored and Position stays at TextPosition.Start.
+            Uri? uri = repr.ToUri();
+            if (uri is not null)
+            {
+                Uri = uri;
             }
         }
 
