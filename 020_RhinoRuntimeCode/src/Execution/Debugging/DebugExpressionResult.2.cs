@@ -95,7 +95,7 @@ namespace Rhino.Runtime.Code.Execution.Debugging
                 return false;
             }
 
-            return GetHashCode() == other.GetHashCode();
+            return object.Equals(Expression, other.Expression) && object.Equals(Value, other.Value);
         }
 
         public override bool Equals(object obj) => Equals(obj as DebugExpressionResult<TResult>);
