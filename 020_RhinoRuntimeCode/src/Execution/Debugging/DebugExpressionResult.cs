@@ -26,9 +26,8 @@ namespace Rhino.Runtime.Code.Execution.Debugging
     protected DebugExpressionResult(DebugExpression expression, TResult result, bool canExpand)
     {
       if (expression == null) { throw new ArgumentNullException(nameof(expression)); }
-      // Rejects default(TResult), which is null for reference types and the zero value when
-      // TResult is a value type.
-      if (EqualityComparer<TResult>.Default.Equals(result, default(TResult))) { throw new ArgumentNullException(nameof(result)); }
+      // Rejects a null result; value-type results, including their zero value, are accepted.
+      if (result == null) { throw new ArgumentNullException(nameof(result)); }
 
       Expression = expression;
       Result = result;
