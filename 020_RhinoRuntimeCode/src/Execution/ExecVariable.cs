@@ -136,7 +136,7 @@ namespace Rhino.Runtime.Code.Execution
       value = default(T);
 
       if (m_value == null) { return false; }
-      if (m_valueType.IsAssignableFrom(typeof(T)))
+      if (typeof(T).IsAssignableFrom(m_valueType))
       {
         value = (T)m_value;
         return true;
@@ -247,7 +247,7 @@ namespace Rhino.Runtime.Code.Execution
       var fields = m_valueType.GetFields(flags | BindingFlags.ExactBinding);
       foreach (var field in fields)
       {
-        if (TryGetDebuggerBrowsable(field, out var state) && state == DebuggerBrowsableState.Never) { continue; }
+        if (field.GetCustomAttribute<DebuggerBrowsableAttribute>(false)?.State == DebuggerBrowsableState.Never) { continue; }
 
         //hanldle get field error
         var success = true;
@@ -274,7 +274,7 @@ namespace Rhino.Runtime.Code.Execution
       var properties = m_valueType.GetProperties(flags | BindingFlags.ExactBinding).Where(p => p.GetIndexParameters().Length == 0);
       foreach (var property in properties)
       {
-        if (TryGetDebuggerBrowsable(property, out var state) && state == DebuggerBrowsableState.Never) { continue; }
+        if (property.GetCustomAttribute<DebuggerBrowsableAttribute>(false)?.State == DebuggerBrowsableState.Never) { continue; }
 
         //hanldle get property value error
         var success = true;
@@ -400,7 +400,7 @@ namespace Rhino.Runtime.Code.Execution
 
     public override int GetHashCode()
     {
-      return Id.GetHashCode();
+      return m_value?.GetHashCode() ?? 0;
     }
     #endregion operators
   }
