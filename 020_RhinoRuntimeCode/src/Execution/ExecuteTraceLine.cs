@@ -43,7 +43,7 @@ namespace Rhino.Runtime.Code.Execution
     /// <returns>Read-only trace line.</returns>
     public static ExecuteTraceLine FromSource(string text)
     {
-      return new ExecuteTraceLine(ExecuteTraceLineKind.Source, text);
+      return new ExecuteTraceLine(text, text);
     }
 
     /// <summary>
@@ -105,9 +105,8 @@ namespace Rhino.Runtime.Code.Execution
     }
 
     /// <summary>
-    /// This constructor always sets Kind to Source, while FromSource builds its line through the
-    /// kind-and-text constructor instead, leaving slot A empty so TryGetSource returns an empty
-    /// string for those lines.
+    /// This constructor always sets Kind to Source and stores the source text in slot A, which
+    /// TryGetSource returns; FromSource builds its line through this constructor.
     /// </summary>
     protected ExecuteTraceLine(string text, string source)
       : this(ExecuteTraceLineKind.Source, text)
