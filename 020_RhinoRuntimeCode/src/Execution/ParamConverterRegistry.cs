@@ -49,9 +49,9 @@ namespace Rhino.Runtime.Code.Execution
     {
       if (paramConverterSpec is null)
         throw new ArgumentNullException(nameof(paramConverterSpec));
-      // ToDictionary throws ArgumentException if Query yields the same id twice, for example once
-      // from a platform and once locally.
-      return new ParamConverterRegistry(Query().Where(q => paramConverterSpec.Matches(q.Id)).ToDictionary(s => s.Id));
+      // Query can yield the same id twice, for example once from a platform and once locally;
+      // the first one in Query order is kept.
+      return new ParamConverterRegistry(Query().Where(q => paramConverterSpec.Matches(q.Id)).GroupBy(s => s.Id).ToDictionary(g => g.Key, g => g.First()));
     }
 
     public override ParamConverterRegistry WherePasses(Func<IParamValueConverter, bool> predicate)
@@ -59,12 +59,12 @@ namespace Rhino.Runtime.Code.Execution
       if (predicate is null)
         throw new ArgumentNullException(nameof(predicate));
 
-      return new ParamConverterRegistry(Query().Where(q => predicate(q)).ToDictionary(s => s.Id));
+      return new ParamConverterRegistry(Query().Where(q => predicate(q)).GroupBy(s => s.Id).ToDictionary(g => g.Key, g => g.First()));
     }
 
     public override ParamConverterRegistry OfType<T>()
     {
-      return new ParamConverterRegistry(Query().Where(q => q is T).ToDictionary(s => s.Id));
+      return new ParamConverterRegistry(Query().Where(q => q is T).GroupBy(s => s.Id).ToDictionary(g => g.Key, g => g.First()));
     }
 
     public ParamConverterRegistry OfAnyPlaform()
