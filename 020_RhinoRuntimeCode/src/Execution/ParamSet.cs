@@ -149,7 +149,9 @@ namespace Rhino.Runtime.Code.Execution
         }
         public override int GetHashCode()
         {
-            return m_params.GetHashCode();
+            int hash = 0;
+            foreach (var param in m_params) hash ^= param?.GetHashCode() ?? 0;
+            return hash;
         }
 
         #endregion
