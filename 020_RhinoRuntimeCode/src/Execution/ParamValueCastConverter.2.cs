@@ -18,9 +18,9 @@ namespace Rhino.Runtime.Code.Execution
 
       if (TargetType.Type.IsAssignableFrom(data.GetType()))
       {
-        // ChangeType runs only after the assignability check, so a mismatched value returns false
+        // The value is used as-is only after the assignability check, so a mismatched value returns false
         // instead of throwing.
-        target = System.Convert.ChangeType(data, TargetType.Type);
+        target = data;
         return true;
       }
 
