@@ -23,7 +23,7 @@ namespace Rhino.Runtime.Code.Execution
 
             if (TargetType.Type.IsAssignableFrom(data.GetType()))
             {
-                target = Convert.ChangeType(data, TargetType.Type);
+                target = data;
                 return true;
             }
 
