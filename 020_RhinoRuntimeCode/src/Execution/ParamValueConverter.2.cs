@@ -86,14 +86,14 @@ namespace Rhino.Runtime.Code.Execution
                     }
                     else
                     {
-                        // Items the inner converter rejects are added unconverted rather than
-                        // dropped, so the count never shrinks.
-                        all.Add(value);
+                        // An item the inner converter rejects fails the whole cast.
+                        target = null;
+                        return false;
                     }
                 }
 
-                // Any enumerable succeeds, even an empty one, which gives an empty typed list; a
-                // string is also an IEnumerable and is split into characters.
+                // Any enumerable whose items all convert succeeds, even an empty one, which gives an
+                // empty typed list; a string is also an IEnumerable and is split into characters.
                 target = all;
                 return true;
             }
