@@ -45,7 +45,7 @@ namespace Rhino.Runtime.Code.Execution
 
     public object this[string name]
     {
-      get { return this.m_values[name]; }
+      get { return this.m_values[name].Value; }
       set { Set(name, value); }
     }
 
@@ -221,9 +221,8 @@ namespace Rhino.Runtime.Code.Execution
     {
       try
       {
-        // Only the name is passed on, so the strict type check of Set(Param, ...) does not run
-        // here.
-        Set(param.Name, value, canMarsh, canReset);
+        // The param is passed on, so the strict type check of Set(Param, ...) runs here too.
+        Set(param, value, canMarsh, canReset);
         return true;
       }
       catch
