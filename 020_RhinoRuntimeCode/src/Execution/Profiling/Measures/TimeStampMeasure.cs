@@ -63,10 +63,17 @@ namespace Rhino.Runtime.Code.Execution.Profiling.Measures
         {
             var min = TimeStamp.Zero;
             var max = TimeStamp.Zero;
+            var first = true;
 
             foreach(var stamp in results.GetValues<TimeStampMeasure, TimeStamp>())
             {
-                if(stamp > max)
+                if(first)
+                {
+                    min = stamp;
+                    max = stamp;
+                    first = false;
+                }
+                else if(stamp > max)
                 {
                     max = stamp;
                 }
