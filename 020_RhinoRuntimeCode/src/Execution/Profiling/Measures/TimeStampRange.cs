@@ -59,6 +59,8 @@ namespace Rhino.Runtime.Code.Execution.Profiling.Measures
 
             readonly TimeStampRange _range;
 
+            bool _started;
+
             #endregion
 
             #region Constructors
@@ -82,11 +84,12 @@ namespace Rhino.Runtime.Code.Execution.Profiling.Measures
 
             public bool MoveNext()
             {
-                var next = Current + 1;
+                var next = _started ? Current + 1 : _range.Min;
 
-                if(next < _range.Max)
+                if(next <= _range.Max)
                 {
                     Current = next;
+                    _started = true;
 
                     return true;
                 }
@@ -94,7 +97,7 @@ namespace Rhino.Runtime.Code.Execution.Profiling.Measures
                 return false;
             }
 
-            public void Reset() => Current = TimeStamp.Zero;
+            public void Reset() { Current = TimeStamp.Zero; _started = false; }
 
             public void Dispose() { }
 
