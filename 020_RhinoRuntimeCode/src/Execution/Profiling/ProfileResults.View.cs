@@ -51,7 +51,8 @@ internal sealed partial class ProfileResults : IQueryCollection, IEnumerable<IQu
 
 		public IEnumerable<ContextIdentity> GetContexts(int run)
 		{
-			if (_results._runContexts.TryGetValue(run, out var ctx))
+			bool hasCtx = _results._runContexts.TryGetValue(run, out var ctx);
+			if (hasCtx)
 			{
 				yield return ctx;
 			}
@@ -63,7 +64,7 @@ internal sealed partial class ProfileResults : IQueryCollection, IEnumerable<IQu
 					yield return item.GetValue<ContextId>().Value;
 				}
 			}
-			else
+			else if (!hasCtx)
 			{
 				throw new MissingRunException(run);
 			}
