@@ -37,6 +37,10 @@ public sealed class FilterResult : IEquatable<FilterResult>
 		{
 			return true;
 		}
-		return new HashSet<int>(other.PassedEntries).Intersect(PassedEntries).Any();
+		if (PassedEntries == null || other.PassedEntries == null)
+		{
+			return false;
+		}
+		return new HashSet<int>(other.PassedEntries).SetEquals(PassedEntries);
 	}
 }
