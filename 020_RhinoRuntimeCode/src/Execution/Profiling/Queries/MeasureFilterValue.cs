@@ -29,6 +29,6 @@ public abstract class MeasureFilterValue<TMeasurePoint> : IMeasureFilter where T
 	public virtual bool Passes(TMeasurePoint value)
 	{
 		// Compares with the point type's Equals.
-		return Value.Equals(value);
+		return Value.Equals(value) != Exclude;
 	}
 }
