@@ -270,8 +270,8 @@ namespace Rhino.Runtime.Code.Execution.Profiling
 
     #region ISerializable
     /// <summary>
-    /// Keys absent from the reader leave the current value as it is. TextColor is not read,
-    /// matching Write, which never stores it.
+    /// Keys absent from the reader leave the current value as it is. TextColor is read under the
+    /// same key that Write stores it with.
     /// </summary>
     public void Read(IReader reader)
     {
@@ -280,6 +280,9 @@ namespace Rhino.Runtime.Code.Execution.Profiling
 
       if (reader.TryRead<Color>("canvasColor", out var canvasColor))
         CanvasColor = canvasColor;
+
+      if (reader.TryRead<Color>("textColor", out var textColor))
+        TextColor = textColor;
 
       if (reader.TryRead<Color>("gridColor", out var gridColor))
         GridColor = gridColor;
@@ -310,6 +313,9 @@ namespace Rhino.Runtime.Code.Execution.Profiling
 
       if (CanvasColor.HasValue)
         writer.Write("canvasColor", CanvasColor.Value);
+
+      if (TextColor.HasValue)
+        writer.Write("textColor", TextColor.Value);
 
       if (GridColor.HasValue)
         writer.Write("gridColor", GridColor.Value);
