@@ -216,7 +216,8 @@ namespace Rhino.Runtime.Code.Execution.Profiling
     {
       // Each key is optional. A missing key leaves the current value in place rather than clearing
       // it.
-      if (reader.TryReadEnum<Display.Appearance>("appearance", out var appearance))
+      if (reader.TryReadEnum<Display.Appearance>("appearance", out var appearance)
+          || reader.TryReadEnum<Display.Appearance>("theme", out appearance))
       {
         Appearance = appearance;
       }
@@ -224,6 +225,11 @@ namespace Rhino.Runtime.Code.Execution.Profiling
       if (reader.TryRead("canvasColor", out Color canvasColor))
       {
         CanvasColor = canvasColor;
+      }
+
+      if (reader.TryRead("textColor", out Color textColor))
+      {
+        TextColor = textColor;
       }
 
       if (reader.TryRead("gridColor", out Color gridColor))
@@ -270,6 +276,11 @@ namespace Rhino.Runtime.Code.Execution.Profiling
       if (CanvasColor.HasValue)
       {
         writer.Write("canvasColor", CanvasColor.Value);
+      }
+
+      if (TextColor.HasValue)
+      {
+        writer.Write("textColor", TextColor.Value);
       }
 
       if (GridColor.HasValue)
