@@ -219,7 +219,7 @@ public class RunContext : BuildContext
 	public void Write(string value)
 	{
 		if (ExclusiveStreams)
-			TryWrite(value);
+			TryWrite(value ?? string.Empty);
 		else
 			Console.Write(value);
 	}
@@ -300,7 +300,7 @@ public class RunContext : BuildContext
 	public void WriteLine(string value)
 	{
 		if (ExclusiveStreams)
-			TryWriteLine(value);
+			TryWriteLine(value ?? string.Empty);
 		else
 			Console.WriteLine(value);
 	}
