@@ -58,9 +58,8 @@ namespace Rhino.Runtime.Code.Execution
         /// <param name="isRestoreErr">The state of being a restore error.</param>
         protected RunResult(ContextIdentity contextId, BuildKind buildKind, bool? success, bool isRestoreErr) : base(success)
         {
-            // Only this constructor and the five-argument one set the restore flag; the copy
-            // constructors leave it false, so a TimedRunResult built from a restore error loses
-            // the flag.
+            // This constructor and the five-argument one set the restore flag, and the RunResult
+            // copy constructor copies it; the copy constructor taking a plain result leaves it false.
             IsRestoreError = isRestoreErr;
             ContextId = contextId;
             BuildKind = buildKind;
@@ -100,7 +99,8 @@ namespace Rhino.Runtime.Code.Execution
         /// <param name="result">The result to copy from.</param>
         protected RunResult(RunResult result) : base(result)
         {
-            // The restore flag is not copied, so copies always report false for IsRestoreError.
+            // The restore flag is copied along with the context and build kind.
+            IsRestoreError = result.IsRestoreError;
             ContextId = result.ContextId;
             BuildKind = result.BuildKind;
         }
