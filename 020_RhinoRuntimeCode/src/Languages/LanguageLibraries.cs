@@ -45,9 +45,10 @@ namespace Rhino.Runtime.Code.Languages
         }
       }
 
-      // References that built are still returned on failure; diagnostics stays null, since the
-      // gathered list is not assigned to it.
+      // References that built are still returned on failure, together with the gathered
+      // diagnostics.
       references = internalReferences;
+      diagnostics = new DiagnosticSet(internalDiagnostics);
       return result;
     }
 

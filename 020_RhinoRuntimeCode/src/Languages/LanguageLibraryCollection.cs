@@ -69,6 +69,7 @@ namespace Rhino.Runtime.Code.Languages
                 compileDiags.AddRange(diags);
                 success = false;
             }
+            diagnostics = new DiagnosticSet(compileDiags);
 
             return success;
         }
