@@ -71,6 +71,7 @@ namespace Rhino.Runtime.Code.Languages
             }
             diagnostics = new DiagnosticSet(compileDiags);
 
+            references = success ? compileRefs : null;
             return success;
         }
 
