@@ -95,6 +95,8 @@ namespace Rhino.Runtime.Code.Languages
       // Holds only references from libraries that built, so it can be non-empty even when the
       // result is false.
       references = _references;
+      if (!success)
+        diagnosis = new Diagnosis(_diagnostics);
       return success;
     }
 
