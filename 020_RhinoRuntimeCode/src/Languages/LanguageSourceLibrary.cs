@@ -41,6 +41,7 @@ namespace Rhino.Runtime.Code.Languages
     public LanguageSpec LanguageSpec { get; protected set; } = LanguageSpec.Any;
 
     protected CompilePackageSet m_restoredEntrySet = null;
+    private bool m_entrySetRestored = false;
     protected ICodePackageSpecifier m_packageSpecifier = new PackageSpecifierByText();
 
     /// <summary>
@@ -120,20 +121,20 @@ namespace Rhino.Runtime.Code.Languages
     public virtual IEnumerable<IPackage> RestorePackages(IPathResolver resolver)
     {
       if (resolver == null) throw new ArgumentNullException("resolver");
-      if (m_restoredEntrySet == null)
+      if (m_restoredEntrySet == null || !m_entrySetRestored)
       {
         var entrySet = QueryPackageSpecEntries();
         return RestorePackages(entrySet, resolver);
       }
 
-      // Once a set is cached, the resolver and progress passed in are not used. The set may also
-      // have come from QueryPackages, which does not restore.
+      // Once a set is restored, the resolver and progress passed in are not used. A set that came
+      // from QueryPackages, which does not restore, is restored here first.
       return (IEnumerable<IPackage>)m_restoredEntrySet ?? Enumerable.Empty<IPackage>();
     }
     public virtual IEnumerable<IPackage> RestorePackages(IPathResolver resolver, IProgress<ProgressReport> progress)
     {
       if (resolver == null) throw new ArgumentNullException("resolver");
-      if (m_restoredEntrySet == null)
+      if (m_restoredEntrySet == null || !m_entrySetRestored)
       {
         var entrySet = QueryPackageSpecEntries();
         return RestorePackages(entrySet, resolver, progress);
@@ -148,6 +149,7 @@ namespace Rhino.Runtime.Code.Languages
 
       if (enableProgress) m_restoredEntrySet = entrySet.RestorePackages(resolver, progress);
       else m_restoredEntrySet = entrySet.RestorePackages(resolver);
+      m_entrySetRestored = true;
 
       // The restored packages are copied into a new set, so callers do not hold the cached one.
       packages.UnionWith(m_restoredEntrySet);
@@ -161,9 +163,10 @@ namespace Rhino.Runtime.Code.Languages
         var resolver = CreatePathResolverWithBase(options);
         var entrySet = QueryPackageSpecEntries();
         m_restoredEntrySet = entrySet.QueryPackages(resolver);
+        m_entrySetRestored = false;
       }
-      // The same cache serves RestorePackages, so a later restore call returns this queried set as
-      // it is.
+      // The same cache serves RestorePackages, which restores again when the cached set was only
+      // queried.
       return m_restoredEntrySet;
     }
     protected PackageSpecEntrySet QueryPackageSpecEntries()

@@ -26,6 +26,7 @@ namespace Rhino.Runtime.Code.Languages
         public override string Signature { get; } = string.Empty;
 
         protected CompilePackageSet m_restoredEntrySet;
+        private bool m_entrySetRestored;
         protected Environments.ICodePackageSpecifier m_packageSpecifier = new Environments.PackageSpecifierByText();
 
         private LanguageStoredLibrary() { }
@@ -152,9 +153,9 @@ namespace Rhino.Runtime.Code.Languages
             if (resolver == null)
                 throw new ArgumentNullException(nameof(resolver));
 
-            // Restores only when nothing is cached; after a restore the cached set is returned
+            // Restores unless a restored set is cached; after a restore the cached set is returned
             // without consulting the resolver again.
-            if (m_restoredEntrySet == null)
+            if (m_restoredEntrySet == null || !m_entrySetRestored)
             {
                 var packageSpecEntrySet = this.QueryPackageSpecEntries();
                 return RestorePackages(packageSpecEntrySet, resolver);
@@ -168,7 +169,7 @@ namespace Rhino.Runtime.Code.Languages
             if (resolver == null)
                 throw new ArgumentNullException(nameof(resolver));
 
-            if (m_restoredEntrySet == null)
+            if (m_restoredEntrySet == null || !m_entrySetRestored)
             {
                 var packageSpecEntrySet = this.QueryPackageSpecEntries();
                 return RestorePackages(packageSpecEntrySet, resolver, progress);
@@ -194,6 +195,7 @@ namespace Rhino.Runtime.Code.Languages
             {
                 m_restoredEntrySet = entrySet.RestorePackages(baseResolver);
             }
+            m_entrySetRestored = true;
 
             // Copying into a HashSet returns distinct packages and keeps callers from holding the
             // cached set itself.
@@ -202,8 +204,8 @@ namespace Rhino.Runtime.Code.Languages
         }
 
         /// <summary>
-        /// Queries rather than restores, and caches into the same field, so a later RestorePackages
-        /// call returns these query results instead of restoring.
+        /// Queries rather than restores, and caches into the same field; a later RestorePackages
+        /// call restores again when the cached set was only queried.
         /// </summary>
         protected CompilePackageSet QueryPackages(LibraryBuildOptions options)
         {
@@ -212,6 +214,7 @@ namespace Rhino.Runtime.Code.Languages
                 var pathResolver = CreatePathResolverWithBase(options);
                 var packageSpecEntrySet = this.QueryPackageSpecEntries();
                 m_restoredEntrySet = packageSpecEntrySet.QueryPackages(pathResolver);
+                m_entrySetRestored = false;
             }
 
             return m_restoredEntrySet;
