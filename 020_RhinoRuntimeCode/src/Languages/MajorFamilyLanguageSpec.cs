@@ -25,9 +25,9 @@ namespace Rhino.Runtime.Code.Languages
                 // Non-language specs pass on the family match alone.
                 if (other is not LanguageSpec otherL)
                     return true;
-                // A candidate major of zero or below is treated as unspecified and accepted, so
-                // only a concrete different major is rejected.
-                return otherL.Version.Major <= 0 || otherL.Version.Major == m_major;
+                // A candidate major of zero or below is treated as wild and rejected, so
+                // only a concrete matching major is accepted.
+                return otherL.Version.Major > 0 && otherL.Version.Major == m_major;
             }
             return false;
         }
