@@ -88,12 +88,12 @@ namespace Rhino.Runtime.Code.Languages
                     else
                     {
                         // The extension is looked up once, from the first storage filter of the
-                        // latest registered language, then reused. If nothing is found, ext stays
+                        // latest registered python language, then reused. If nothing is found, ext stays
                         // empty, the name ends in "." (for example "util."), and the lookup is
                         // retried for the next source. With ext "x", "util" becomes "util.x".
                         if (string.IsNullOrEmpty(ext))
                         {
-                            var lang = RhinoCode.Languages.QueryRegistered().QueryLatest();
+                            var lang = RhinoCode.Languages.QueryRegistered().QueryLatest(LanguageSpec);
                             if (lang != null)
                             {
                                 var filter = StorageExtensionFilter.OfLanguage(lang).FirstOrDefault();
