@@ -25,8 +25,8 @@ namespace Rhino.Runtime.Code.Languages
         {
             Name = assembly.GetName().Name;
             var location = assembly.Location;
-            // Only a null location is rejected, and an empty string is accepted.
-            if (location != null)
+            // A null or empty location is rejected.
+            if (!string.IsNullOrEmpty(location))
             {
                 Location = location;
             }
