@@ -45,8 +45,8 @@ namespace Rhino.Runtime.Code.Languages
 
         #region Operators
 
-        public static bool operator ==(SupportCapabilities l, SupportCapabilities r) => l.Equals(r);
-        public static bool operator !=(SupportCapabilities l, SupportCapabilities r) => !l.Equals(r);
+        public static bool operator ==(SupportCapabilities l, SupportCapabilities r) => l is null ? r is null : l.Equals(r);
+        public static bool operator !=(SupportCapabilities l, SupportCapabilities r) => !(l == r);
         /// <summary>
         /// Adding two sets is the same union as |. For example, Hover + Completion enables both
         /// flags.
