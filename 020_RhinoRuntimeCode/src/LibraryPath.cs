@@ -141,7 +141,7 @@ namespace Rhino.Runtime.Code
             if (right is null)
                 return left != null;
 
-            return left.CompareTo(right) > 0;
+            return !(left is null) && left.CompareTo(right) > 0;
         }
 
         /// <inheritdoc />
@@ -160,7 +160,7 @@ namespace Rhino.Runtime.Code
             if (right is null)
                 return true;
 
-            return left.CompareTo(right) >= 0;
+            return !(left is null) && left.CompareTo(right) >= 0;
         }
 
         /// <inheritdoc />
