@@ -58,7 +58,7 @@ namespace Rhino.Runtime.Code
         /// </summary>
         public static ParamType IDictionaryFrom(Type keyType, Type valueType)
         {
-            return GenericFrom(typeof(Dictionary<,>), keyType, valueType);
+            return GenericFrom(typeof(IDictionary<,>), keyType, valueType);
         }
 
         /// <summary>
