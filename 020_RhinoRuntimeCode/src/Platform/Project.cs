@@ -133,6 +133,8 @@ namespace Rhino.Runtime.Code.Platform
       Id = id;
       // The given codes replace the set as given; OnCodeAdded is not called for them here.
       m_codes = new HashSet<TCode>(codes);
+      foreach (var code in m_codes)
+        code.Changed += OnCodeChanged;
     }
 
     #region Code
