@@ -195,8 +195,8 @@ namespace Rhino.Runtime.Code.Platform
         /// <param name="reader">The <see cref="IReader"/> to be read.</param>
         public void Read(IReader reader)
         {
-            // The application fields are read without rebuilding the derived title or slug. Those
-            // change only when their own keys are present.
+            // The application fields are read first and the derived title and slug are rebuilt from
+            // them. Explicit values replace those when their own keys are present.
             AppName = reader.ReadString("appName");
 
 
@@ -217,6 +217,10 @@ namespace Rhino.Runtime.Code.Platform
                 AppArchitecture = arch;
             }
 
+
+            var derived = new ProjectBuildTarget(AppName, AppVersion, AppOS, AppArchitecture);
+            Title = derived.Title;
+            Slug = derived.Slug;
 
             if (reader.TryReadString("title", out var title))
             {
