@@ -73,8 +73,9 @@ namespace Rhino.Runtime.Code.Platform
         /// <param name="reader">The <see cref="IReader"/> to be read.</param>
         public override void Read(IReader reader)
         {
-            // Only the id and the read-only flag are handled by this Read; the language and URI
-            // passed to the base constructor are not read here.
+            // The language and URI are read by the base class; this Read handles the id and the
+            // read-only flag.
+            base.Read(reader);
             Id = reader.ReadGuid("id");
 
             // A missing readOnly key leaves the default of false.
@@ -90,6 +91,7 @@ namespace Rhino.Runtime.Code.Platform
         /// <param name="writer">The <see cref="IWriter"/> to be written.</param>
         public override void Write(IWriter writer)
         {
+            base.Write(writer);
             writer.WriteGuid("id", Id);
 
             // The flag is written only when true, because an absent key already reads back as

@@ -49,6 +49,7 @@ namespace Rhino.Runtime.Code.Projects
 
     public override void Read(IReader reader)
     {
+      base.Read(reader);
       // The id is required. readOnly is optional and stays unchanged when absent, which is false
       // on a freshly made instance.
       Id = reader.ReadGuid("id");
@@ -61,6 +62,7 @@ namespace Rhino.Runtime.Code.Projects
 
     public override void Write(IWriter writer)
     {
+      base.Write(writer);
       writer.WriteGuid("id", Id);
 
       // Written only when true, so a missing key reads back as false.
