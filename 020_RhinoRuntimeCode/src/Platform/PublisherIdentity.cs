@@ -151,8 +151,8 @@ namespace Rhino.Runtime.Code.Platform
         {
             get
             {
-                // Only null counts as unset, so the default EmptyUri also reports true.
-                return Url != null;
+                // Null and the default EmptyUri both count as unset.
+                return Url != null && !Url.Equals(StorageExtensions.EmptyUri);
             }
         }
 
@@ -323,8 +323,14 @@ namespace Rhino.Runtime.Code.Platform
                 return false;
             }
 
-            // Equality rests only on the combined hash of all fields.
-            return GetHashCode() == other.GetHashCode();
+            // Equality compares every field.
+            return Email == other.Email
+                && Name == other.Name
+                && Company == other.Company
+                && Phone == other.Phone
+                && Address == other.Address
+                && Country == other.Country
+                && Equals(Url, other.Url);
         }
 
         /// <summary>
