@@ -114,8 +114,8 @@ namespace Rhino.Runtime.Code
 
         public void BeginInit(string message)
         {
-            // _beginInit is never cleared, so only the first call on an instance takes effect.
-            if (_beginInit)
+            // A repeat call is ignored until the current cycle has ended with EndInit.
+            if (_beginInit && !_endInit)
                 return;
 
             BeginStep(message, 0f);
