@@ -133,6 +133,10 @@ namespace Rhino.Runtime.Code.Projects
         this.Host = reader.Read<HostSpec>("host");
       }
 
+      var generated = new ProjectPackageBuild(Host.Name, Host.Version, Host.OS, Host.Architecture);
+      this.Title = generated.Title;
+      this.Slug = generated.Slug;
+
       // Title and slug are flagged as overrides only when present, so a read followed by Write
       // reproduces the same optional keys.
       if (reader.TryReadString("title", out string t))
