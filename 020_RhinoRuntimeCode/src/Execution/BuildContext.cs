@@ -5,15 +5,15 @@ namespace Rhino.Runtime.Code.Execution
     public class BuildContext : BuildOptions, IDisposable
     {
         /// <summary>
-        /// Builds a version from local time. Revision counts days since the fixed start date,
-        /// rounded to nearest, so 100.6 days gives 101. Build is seconds since midnight halved, so
+        /// Builds a version from local time. Revision counts whole days since the fixed start date,
+        /// so 100.6 days gives 100. Build is seconds since midnight halved, so
         /// noon gives 21600 and the value never exceeds 43200.
         /// </summary>
         public static Version GetVersionFromTimeStamp(int major, int minor)
         {
             var start = new DateTime(2000, 1, 1);
             var now = DateTime.Now;
-            var revision = Convert.ToInt32((now - start).TotalDays);
+            var revision = (now - start).Days;
             var build = Convert.ToInt32(now.TimeOfDay.TotalSeconds / 2);
             return new Version(major, minor, revision, build);
         }

@@ -324,9 +324,9 @@ namespace Rhino.Runtime.Code.Projects
       var timestamp = DateTime.Now;
       var ticks = timestamp.Ticks - start.Ticks;
       var span = new TimeSpan(ticks);
-      // Convert.ToInt32 rounds to the nearest whole number, with ties to even, so after midday the
-      // patch is one higher. Example: 18:00 on 3 Jan 2000 is 2.75 days, which gives patch 3.
-      var patch = Convert.ToInt32(span.TotalDays);
+      // Counts whole days only, so the patch changes at midnight, when the build starts again.
+      // Example: 18:00 on 3 Jan 2000 is 2.75 days, which gives patch 2.
+      var patch = span.Days;
       // Two-second steps keep the build within 0..43200. Example: 18:00 is 64800 seconds, and
       // 64800 / 2 = 32400.
       var init = Convert.ToInt32(timestamp.TimeOfDay.TotalSeconds / 2.0);
