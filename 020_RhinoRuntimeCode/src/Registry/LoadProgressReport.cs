@@ -35,9 +35,10 @@ namespace Rhino.Runtime.Code.Registry
     ///<inheritdoc/>
     public LoadProgressReport(LoadProgressReport<TItemSpec> progress)
     {
-      // Copying leaves IsComplete false, so a copy of the completion report reads as incomplete
-      // even though Value stays 1.
+      // Copying keeps IsComplete, so a copy of the completion report reads as complete
+      // and Value stays 1.
       m_spec = progress.Spec;
+      IsComplete = progress.IsComplete;
       Value = progress.Value;
       Message = progress.Message;
     }
