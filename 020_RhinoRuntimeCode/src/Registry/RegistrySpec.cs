@@ -445,7 +445,7 @@ namespace Rhino.Runtime.Code.Registry
             /// s_partPattern.
             /// </summary>
             private static readonly System.Text.RegularExpressions.Regex s_partPattern =
-                new System.Text.RegularExpressions.Regex("(?<part>[A-Za-z0-9]+)",
+                new System.Text.RegularExpressions.Regex(@"\A(?<part>[A-Za-z0-9]+)\z",
                     System.Text.RegularExpressions.RegexOptions.IgnoreCase);
 
             /// <summary>
