@@ -62,7 +62,7 @@ namespace Rhino.Runtime.Code
             Message = message ?? string.Empty;
         }
 
-        protected Result(Result result) : base(result) { }
+        protected Result(Result result) : base(result) { Message = result?.Message ?? string.Empty; }
 
         public override string ToString()
         {
