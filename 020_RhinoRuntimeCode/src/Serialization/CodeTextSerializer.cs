@@ -30,7 +30,7 @@ namespace Rhino.Runtime.Code.Serialization
             }
             else
             {
-                return Serialize(code).Signature == data.Signature;
+                return false;
             }
         }
 
