@@ -66,10 +66,13 @@ namespace Rhino.Runtime.Code.Storage.Local
         try
         {
           SearchOption search = SearchOption.AllDirectories;
+          string[] files;
+          try { files = Directory.GetFiles(Base.ToPath(), "*.*", search); }
+          catch (Exception ex) when (ex is IOException || ex is UnauthorizedAccessException) { return; }
           // Clear and refill run under one write lock, so readers never see a half-filled list.
           m_codes.Clear();
 
-          foreach (string file in Directory.GetFiles(Base.ToPath(), "*.*", search))
+          foreach (string file in files)
           {
             TCode code = CreateEntry(new Uri(file));
             // Files whose language cannot be told, reported as Any, are skipped even when the

@@ -322,13 +322,17 @@ namespace Rhino.Runtime.Code.Storage.Local
             var matchany = m_spec == LanguageSpec.Any;
             var search = SearchOption.AllDirectories;
 
+            // The search recurses into every subfolder with "*.*". When it fails on IO or access,
+            // the earlier contents are kept and the scan ends without throwing.
+            FileInfo[] files;
+            try { files = info.GetFiles("*.*", search); }
+            catch (Exception ex) when (ex is IOException || ex is UnauthorizedAccessException) { return; }
+
             // The list is cleared only after the directory is confirmed to exist. When the folder
             // is missing, the earlier contents are kept rather than emptied.
             m_codes.Clear();
 
-            // The search recurses into every subfolder with "*.*". Any IO or access exception from
-            // this call escapes to the caller, which may be the watcher's change handler.
-            foreach (var file in info.GetFiles("*.*", search))
+            foreach (var file in files)
             {
                 var entry = this.CreateEntry(new Uri(file.FullName));
 

@@ -63,9 +63,12 @@ public abstract class StorageSiteDirectoryLibrary<TShelf, TPath, TCode> : Storag
         // The scan is recursive through every subdirectory.
         var flags = SearchOption.AllDirectories;
 
+        FileInfo[] files;
+        try { files = dinfo.GetFiles("*.*", flags); }
+        catch (Exception ex) when (ex is IOException || ex is UnauthorizedAccessException) { return; }
         m_codes.Clear();
 
-        foreach (var f in dinfo.GetFiles("*.*", flags))
+        foreach (var f in files)
         {
             var c = CreateEntry(new Uri(f.FullName));
 

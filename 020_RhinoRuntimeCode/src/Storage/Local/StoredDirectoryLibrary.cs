@@ -88,8 +88,11 @@ namespace Rhino.Runtime.Code.Storage.Local
         var ignoreMatch = LanguageSpec == LanguageSpec.Any;
         var searchOption = SearchOption.AllDirectories;
 
+        FileInfo[] files;
+        try { files = baseInfo.GetFiles(filter.Filter, searchOption); }
+        catch (Exception ex) when (ex is IOException || ex is UnauthorizedAccessException) { return; }
         m_codes.Clear();
-        foreach (var fileInfo in baseInfo.GetFiles(filter.Filter, searchOption))
+        foreach (var fileInfo in files)
         {
           // Hidden files are skipped unless EnumerateHidden is set; changing that setting rebuilds
           // the list.
