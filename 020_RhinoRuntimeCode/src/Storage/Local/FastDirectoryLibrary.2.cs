@@ -410,12 +410,12 @@ namespace Rhino.Runtime.Code.Storage.Local
         {
             base.OnEventsEnabled();
 
-            if (m_watcher != null)
-                return;
+            if (m_watcher == null)
+                m_watcher = new FastDirectoryWatcher(this.Base);
 
             // The watcher is made once and kept until events are disabled. Only the Contents
             // filter forwards change events.
-            m_watcher = new FastDirectoryWatcher(this.Base);
+            m_watcher.Changed -= OnContainerChanged;
             m_watcher.Changed += OnContainerChanged;
             m_watcher.EventsFilter = (LibraryEventFilter.Contents == this.EventsFilter) ? StorageEventFilter.All : StorageEventFilter.None;
             m_watcher.Enabled = true;
