@@ -214,9 +214,8 @@ namespace Rhino.Runtime.Code.Storage.Local
     public override void Read(IReader reader)
     {
       base.Read(reader);
-      // A watcher is created after reading but not hooked or enabled; OnEventsEnabled then returns
-      // early because the watcher is not null.
-      _watcher = new DirectoryWatcher(Base);
+      // No watcher is kept after reading; OnEventsEnabled creates, hooks and enables one.
+      _watcher = null;
     }
 
     #endregion
