@@ -110,6 +110,12 @@ namespace Rhino.Runtime.Code.Storage.Local
         return;
       }
 
+      // while disabled the uri is only recorded; re-enabling builds its watcher.
+      if (false == _enabled)
+      {
+        return;
+      }
+
       var watcher = CreateWatcher(watchUri);
       SetWatcherFilters(watcher);
       _watchers.Add(watcher);
