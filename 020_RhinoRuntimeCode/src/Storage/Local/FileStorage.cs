@@ -56,11 +56,16 @@ namespace Rhino.Runtime.Code.Storage.Local
         m_fswatcher.EnableRaisingEvents = false;
       }
 
-      m_localPath.WriteFile(data.Bytes);
-
-      if (null != m_fswatcher)
+      try
       {
-        m_fswatcher.EnableRaisingEvents = true;
+        m_localPath.WriteFile(data.Bytes);
+      }
+      finally
+      {
+        if (null != m_fswatcher)
+        {
+          m_fswatcher.EnableRaisingEvents = true;
+        }
       }
     }
 
@@ -77,11 +82,16 @@ namespace Rhino.Runtime.Code.Storage.Local
         m_fswatcher.EnableRaisingEvents = false;
       }
 
-      await m_localPath.WriteFileAsync(data.Bytes);
-
-      if (null != m_fswatcher)
+      try
       {
-        m_fswatcher.EnableRaisingEvents = true;
+        await m_localPath.WriteFileAsync(data.Bytes);
+      }
+      finally
+      {
+        if (null != m_fswatcher)
+        {
+          m_fswatcher.EnableRaisingEvents = true;
+        }
       }
     }
 
