@@ -73,7 +73,7 @@ namespace Rhino.Runtime.Code.Storage.Local
         try
         {
           // Only unwatch the path.
-          m_watcher.Unwatch(path.Uri);
+          m_watcher?.Unwatch(path.Uri);
           // Remove files in path from library.
           foreach (var entry in GetCodes(path))
           {
@@ -189,12 +189,11 @@ namespace Rhino.Runtime.Code.Storage.Local
     {
       base.OnEventsEnabled();
 
-      // Guards against a second watcher and a duplicate Changed subscription.
-      if (!(m_watcher is null))
-        return;
-
-      // Start watching the uri for changes.
-      m_watcher = new FastDirectoryWatcher(Base);
+      // Start watching the uri for changes, reusing a watcher built by Read. The handler is
+      // removed first so a second enable does not subscribe it twice.
+      if (m_watcher is null)
+        m_watcher = new FastDirectoryWatcher(Base);
+      m_watcher.Changed -= OnContainerChanged;
       m_watcher.Changed += OnContainerChanged;
       // Only the Contents filter carries over as is. Any other library filter makes the watcher
       // report everything.
@@ -241,7 +240,7 @@ namespace Rhino.Runtime.Code.Storage.Local
       m_lock.EnterWriteLock();
       try
       {
-        m_watcher.Watch(path.Uri);
+        m_watcher?.Watch(path.Uri);
       }
       finally
       {
