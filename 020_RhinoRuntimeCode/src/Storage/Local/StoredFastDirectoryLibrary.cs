@@ -295,8 +295,17 @@ namespace Rhino.Runtime.Code.Storage.Local
     public override void Read(IReader reader)
     {
       base.Read(reader);
-      // A watcher is created after reading but is not subscribed or enabled here.
+      // A watcher that was active before reading is rebuilt for the read Base; otherwise the
+      // watcher is created when events are enabled.
+      if (_watcher == null) return;
+      _watcher.Changed -= OnContainerChanged;
+      _watcher.DisableWatcher();
       _watcher = new DirectoryWatcher(Base);
+      _watcher.Changed += OnContainerChanged;
+      _watcher.EventsFilter = LibraryEventFilter.Contents == EventsFilter 
+        ? StorageEventFilter.Contents 
+        : StorageEventFilter.All;
+      _watcher.EnableWatcher();
     }
   }
 }
