@@ -40,7 +40,7 @@ namespace Rhino.Runtime.Code.Storage {
 	/// The site library type is fixed to the interface, so any fast site library can be wrapped
 	/// without naming its concrete type.
 	/// </summary>
-	public abstract class AnySiteProxyFastLibraryMutable<TShelf, TPath, TCode> : SiteProxyFastLibrary<TShelf, TPath, TCode, IStorageSiteFastLibrary> where TShelf : ILibraryShelf<TPath, TCode> where TPath : class, ILibraryPath where TCode : class, ICode {
+	public abstract class AnySiteProxyFastLibraryMutable<TShelf, TPath, TCode> : SiteProxyFastLibraryMutable<TShelf, TPath, TCode, IStorageSiteFastLibrary> where TShelf : ILibraryShelf<TPath, TCode> where TPath : class, ILibraryPath where TCode : class, ICode {
 		[DataConstructor]
 		protected AnySiteProxyFastLibraryMutable()
 		{}
