@@ -94,7 +94,17 @@ namespace Rhino.Runtime.Code.Storage
         /// <summary>
         /// Remove any <see cref="Encoding.Preamble"/> from the start of <see cref="StorageData.Bytes"/>.
         /// </summary>
-        public StorageCharData WithoutBOM() => new(Characters, Encoding.UTF8);
+        public StorageCharData WithoutBOM() => new(Characters.Length > 0 && Characters[0] == '\uFEFF' ? Characters.Substring(1) : Characters, Encoding switch
+        {
+            // The detected mark encodings write their mark on encode, so their plain forms are used.
+            TextExtensions.UTF7BOMEncoding => Encoding.UTF7,
+            TextExtensions.UTF8BOMEncoding => Encoding.UTF8,
+            TextExtensions.UTF16LEBOMEncoding => Encoding.Unicode,
+            TextExtensions.UTF16BEBOMEncoding => Encoding.BigEndianUnicode,
+            TextExtensions.UTF32LEBOMEncoding => Encoding.UTF32,
+            TextExtensions.UTF32BEBOMEncoding => new UTF32Encoding(bigEndian: true, byteOrderMark: false),
+            _ => Encoding
+        });
         #endregion
 
         #region Encode / Decode Helpers
