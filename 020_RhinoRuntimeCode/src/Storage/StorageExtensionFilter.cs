@@ -491,9 +491,16 @@ public class StorageExtensionFilter
     /// <inheritdoc/>
     public override int GetHashCode()
     {
-        // The hash is taken from Description alone. Extensions, which decide Equals, play no part
-        // in it.
-        return this.Description.GetHashCode();
+        // The hash is taken from the extensions in order, matching what Equals compares.
+        unchecked
+        {
+            int hash = 17;
+            foreach (var ext in this.Extensions)
+            {
+                hash = hash * 31 + (ext?.GetHashCode() ?? 0);
+            }
+            return hash;
+        }
     }
 
     #endregion
