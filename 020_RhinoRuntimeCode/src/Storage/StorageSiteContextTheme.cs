@@ -92,8 +92,8 @@ namespace Rhino.Runtime.Code.Storage
         /// <inheritdoc/>
         public bool Equals(StorageSiteContextTheme other)
         {
-            // Equality compares hash codes, which depend only on Appearance.
-            return GetHashCode() == other.GetHashCode();
+            // Equality compares Appearance, the only state.
+            return Appearance == other.Appearance;
         }
 
         /// <inheritdoc/>
