@@ -93,8 +93,9 @@ namespace Rhino.Runtime.Code.Storage
         #region io
         public void Read(IReader reader)
         {
-            // A missing key leaves Appearance as it was instead of clearing it.
-            if (reader.TryReadEnum("appearance", out Appearance appearance))
+            // A missing key leaves Appearance as it was instead of clearing it. Write emits
+            // "theme", which the second lookup picks up.
+            if (reader.TryReadEnum("appearance", out Appearance appearance) || reader.TryReadEnum("theme", out appearance))
                 Appearance = appearance;
         }
         public readonly void Write(IWriter writer)
