@@ -232,7 +232,7 @@ namespace Rhino.Runtime.Code
 
     public override int GetHashCode()
     {
-      return LanguageSpec.GetHashCode();
+      return Id.GetHashCode();
     }
 
     public override string ToString()
