@@ -28,8 +28,7 @@ namespace Rhino.Runtime.Code.Testing
             m_testCases = Array.Empty<StoredTestCase>();
             Title = Path.GetFileNameWithoutExtension(Title);
             Description = Uri.ToNormPath();
-            // True only with two or more cases. A single case is reported the same as none.
-            HasTestCases = m_testCases.Length > 1;
+            HasTestCases = m_testCases.Length > 0;
         }
 
         /// <summary>
@@ -41,7 +40,7 @@ namespace Rhino.Runtime.Code.Testing
             m_testCases = testCases;
             Title = $"{Path.GetFileNameWithoutExtension(Title)} ({testCases.Length})";
             Description = Uri.ToNormPath();
-            HasTestCases = m_testCases.Length > 1;
+            HasTestCases = m_testCases.Length > 0;
         }
 
         /// <summary>
@@ -77,12 +76,12 @@ namespace Rhino.Runtime.Code.Testing
         }
 
         /// <summary>
-        /// Yields the cases only when there are at least two, matching HasTestCases. Otherwise the
+        /// Yields the cases only when there is at least one, matching HasTestCases. Otherwise the
         /// sequence is empty.
         /// </summary>
         public IEnumerable<StoredTestCase> GetTestCases()
         {
-            if (m_testCases.Length > 1)
+            if (m_testCases.Length > 0)
             {
                 foreach (var test in m_testCases)
                 {
