@@ -54,7 +54,11 @@ namespace Rhino.Runtime.Code.Text
             // Each transformer receives the previous one's output, and a stack enumerates
             // last-pushed first, so the most recently pushed transformer sees the raw text.
             foreach (var transformer in _text)
-                transformed |= transformer.Transform(options, code, xformedText, out xformedText);
+                if (transformer.Transform(options, code, xformedText, out var output))
+                {
+                    xformedText = output;
+                    transformed = true;
+                }
 
             return transformed;
         }
