@@ -246,6 +246,10 @@ namespace Rhino.Runtime.Code
         // Recursion on the element type turns a jagged int[][] into "int[][]".
         return GetTypeRepr(type.GetElementType(), full) + "[]";
       }
+      else if (type.IsGenericParameter)
+      {
+        return name;
+      }
       else if (type.IsGenericType
         || type.IsGenericParameter
         || type.IsGenericTypeDefinition
