@@ -242,7 +242,17 @@ abstract class BaseBrowserLibraryTray<TTargetLibrary, TPath, TCode> : BaseBrowse
             await Task.Run(() =>
             {
               OnEndListenForChanges(m_library);
-              fastLib.Reduce(poi.Path);
+              try
+              {
+                fastLib.Reduce(poi.Path);
+              }
+              catch (Exception e)
+              {
+                RhinoCode.Logger.Error(
+                  $"Error reducing path {poi.Path} of library {fastLib} | {e}");
+                res = false;
+              }
+
               OnBeginListenForChanges(m_library);
             });
             Enabled = true;
