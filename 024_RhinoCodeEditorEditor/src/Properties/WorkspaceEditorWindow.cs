@@ -189,9 +189,8 @@ namespace RhinoCodeEditor.Editor.Properties
         /// </returns>
         public bool Equals(WorkspaceEditorWindow other)
         {
-            // Equality rests on the hash code, so two windows whose combined hashes coincide are
-            // treated as equal.
-            return other is not null && GetHashCode() == other.GetHashCode();
+            // Equality compares the location and size values directly.
+            return other is not null && Location == other.Location && Size == other.Size;
         }
 
         /// <summary>
