@@ -129,6 +129,7 @@ namespace RhinoCodeEditor.Editor.Properties
             {
                 ShowBrowser = right.ShowBrowser ?? left.ShowBrowser,
                 ShowConsole = right.ShowConsole ?? left.ShowConsole,
+                BrowserFilters = left.BrowserFilters.Union(right.BrowserFilters).ToList(),
 
                 EditorOptions = left.EditorOptions | right.EditorOptions,
                 EditorTheme = left.EditorTheme | right.EditorTheme,
@@ -172,9 +173,14 @@ namespace RhinoCodeEditor.Editor.Properties
         /// <returns>True if the specified object is a equal to the current object; otherwise, false.</returns>
         public bool Equals(WorkspaceOptions other)
         {
-            // Equality is by hash code, so BrowserFilters, which is not hashed, never affects
-            // equality.
-            return other is not null && GetHashCode() == other.GetHashCode();
+            // Equality compares each property; BrowserFilters compare by pattern text in order.
+            return other is not null
+                && ShowBrowser == other.ShowBrowser
+                && ShowConsole == other.ShowConsole
+                && EditorOptions == other.EditorOptions
+                && EditorTheme == other.EditorTheme
+                && EditorLayout == other.EditorLayout
+                && BrowserFilters.Select(f => f.ToString()).SequenceEqual(other.BrowserFilters.Select(f => f.ToString()));
         }
 
         /// <summary>
