@@ -162,9 +162,15 @@ namespace RhinoCodeEditor.Editor.Properties
         /// <returns>True if the specified object is a equal to the current object; otherwise, false.</returns>
         public bool Equals(WorkspaceState other)
         {
-            // Equals compares the index, project, codes and folders, while GetHashCode uses only
-            // LanguageSpec.
+            // Equals compares the language, trays, index, project, codes and folders, while
+            // GetHashCode uses only LanguageSpec.
             if (other is null)
+                return false;
+
+            if (LanguageSpec != other.LanguageSpec)
+                return false;
+
+            if (BrowserTray != other.BrowserTray || ConsoleTray != other.ConsoleTray)
                 return false;
 
             if (ActiveCodeIndex != other.ActiveCodeIndex)
@@ -177,9 +183,8 @@ namespace RhinoCodeEditor.Editor.Properties
             if (Project is not null && Project != other.Project)
                 return false;
 
-            // Only codes in this state missing from the other are checked, so extra codes in the
-            // other state do not break equality.
-            if (Codes.Except(other.Codes).Any())
+            // Both states must hold the same set of codes.
+            if (!_codes.SetEquals(other._codes))
                 return false;
 
             if (!ExplorerFolder.TryEquals(other.ExplorerFolder))
@@ -209,7 +214,7 @@ namespace RhinoCodeEditor.Editor.Properties
         /// <returns>A hash code for the the current object.</returns>
         public override int GetHashCode()
         {
-            // The hash depends only on the language spec, which Equals does not compare.
+            // The hash depends only on the language spec, which Equals also compares.
             return LanguageSpec.GetHashCode();
         }
 
