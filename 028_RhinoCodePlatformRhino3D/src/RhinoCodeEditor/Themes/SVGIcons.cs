@@ -65,8 +65,8 @@ namespace RhinoCodeEditor.Themes
     [StructLayout(LayoutKind.Sequential, Pack = 4, Size = 8)]
     internal struct resvg_size
     {
-      public double _width;
-      public double _height;
+      public float _width;
+      public float _height;
     };
 
 
@@ -162,7 +162,7 @@ namespace RhinoCodeEditor.Themes
         _options    = options;
 
         var size    = resvg_get_image_size(tree);
-        // The native size is in doubles and is truncated here, so 23.9 becomes 23.
+        // The native size is in floats and is truncated here, so 23.9 becomes 23.
         Width  = (int)size._width;
         Height = (int)size._height;
       }
