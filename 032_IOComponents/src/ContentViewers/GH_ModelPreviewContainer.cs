@@ -165,9 +165,9 @@ namespace IOComponents.ContentViewers
     public override bool Render(Graphics graphics, RectangleF region, int alpha)
     {
       var rect = GH_Convert.ToRectangle(region);
-      // The screen port is kept equal to the tile's pixel rectangle, so tile-relative mouse points
-      // map onto this viewport.
-      CaptureViewport?.SetScreenPort(rect.Left, rect.Right, rect.Bottom, rect.Top);
+      // The screen port is kept at the tile's pixel size with its origin at the tile's corner, so
+      // tile-relative mouse points map onto this viewport.
+      CaptureViewport?.SetScreenPort(0, rect.Width, rect.Height, 0);
 
       if (ControlViewport != null)
       {
