@@ -213,13 +213,17 @@ namespace IOComponents.ContentViewers
     {
       base.Enable();
       // Removing first avoids subscribing twice when Enable is called more than once.
-      RenderContent.PreviewRendered -= PreviewRendered;
-      RenderContent.PreviewRendered += PreviewRendered;
+      if (RenderContent != null)
+      {
+        RenderContent.PreviewRendered -= PreviewRendered;
+        RenderContent.PreviewRendered += PreviewRendered;
+      }
     }
 
     public override void Disable()
     {
-      RenderContent.PreviewRendered -= PreviewRendered;
+      if (RenderContent != null)
+        RenderContent.PreviewRendered -= PreviewRendered;
       base.Disable();
     }
 
