@@ -105,9 +105,9 @@ namespace IOComponents.ContentViewers
               // 1 gives 0.75*texture + 0.25.
               ColorMatrix matrix = new ColorMatrix(new float[][]
               {
-                new float[] {(1.0f - f) + r, 0.0f,               0.0f,               0.0f, 0.0f},
-                new float[] {0.0f,               (1.0f - f) + g, 0.0f,               0.0f, 0.0f},
-                new float[] {0.0f,               0.0f,               (1.0f - f) + b, 0.0f, 0.0f},
+                new float[] {(1.0f - f),         0.0f,               0.0f,               0.0f, 0.0f},
+                new float[] {0.0f,               (1.0f - f),         0.0f,               0.0f, 0.0f},
+                new float[] {0.0f,               0.0f,               (1.0f - f),         0.0f, 0.0f},
                 new float[] {0.0f,               0.0f,               0.0f,           1.0f, 0.0f},
                 new float[] {r,                  g,                  b,              0.0f, 1.0f}
               });
