@@ -167,7 +167,8 @@ namespace IOComponents.ContentViewers
     }
     protected void DisableContainer()
     {
-      Instances.ActiveCanvas.ViewportChanged -= new GH_Canvas.ViewportChangedEventHandler(ActiveCanvas_ViewportChanged);
+      var canvas = Instances.ActiveCanvas;
+      if (canvas != null) canvas.ViewportChanged -= new GH_Canvas.ViewportChangedEventHandler(ActiveCanvas_ViewportChanged);
 
       Container?.Disable();
 
