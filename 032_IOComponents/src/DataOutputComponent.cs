@@ -152,6 +152,8 @@ namespace IOComponents
             AddRuntimeMessage(GH_RuntimeMessageLevel.Error, message);
           System.IO.File.WriteAllBytes(Destination, data);
         }
+        else if (!string.IsNullOrWhiteSpace(message))
+          AddRuntimeMessage(GH_RuntimeMessageLevel.Error, message);
       }
       catch (Exception e)
       {
