@@ -272,13 +272,13 @@ namespace IOComponents
                     return false;
                 }
             }
-            // Selection state 2 means fully selected and 3 means sub-object selected; these
-            // selection checks require an exact match.
-            if (settings.SelectedObjectsFilter && obj.IsSelected(false) != 2)
+            // Selection state 0 means not selected and 3 means sub-object selected; state 3 is
+            // reported only when sub-objects are checked.
+            if (settings.SelectedObjectsFilter && obj.IsSelected(false) == 0)
             {
                 return false;
             }
-            if (settings.SubObjectSelected && obj.IsSelected(false) != 3)
+            if (settings.SubObjectSelected && obj.IsSelected(true) != 3)
             {
                 return false;
             }
