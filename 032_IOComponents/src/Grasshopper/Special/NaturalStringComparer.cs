@@ -62,16 +62,35 @@ namespace Grasshopper.Special
       int start = index;
 
       // Consume digits, decimal point, +, -, and exponent notation
+      bool seenDigit = false, seenDot = false, seenExp = false;
       while (index < s.Length)
       {
         char c = s[index];
-        if (!(char.IsDigit(c) || c == '.' || c == '-' || c == '+' || c == 'e' || c == 'E'))
+        if (char.IsDigit(c))
+          seenDigit = true;
+        else if ((c == '-' || c == '+') && index == start)
+        {
+        }
+        else if (c == '.' && !seenDot && !seenExp)
+          seenDot = true;
+        else if ((c == 'e' || c == 'E') && seenDigit && !seenExp)
+        {
+          int k = index + 1;
+          if (k < s.Length && (s[k] == '-' || s[k] == '+'))
+            k++;
+          if (k >= s.Length || !char.IsDigit(s[k]))
+            break;
+          seenExp = true;
+          index = k;
+          continue;
+        }
+        else
           break;
 
         index++;
       }
 
-      // An unparsable run such as "-" or "1-2" counts as 0 but is still consumed.
+      // An unparsable run such as "-" or "." counts as 0 but is still consumed.
       if (!double.TryParse(
             s.Substring(start, index - start),
             NumberStyles.Float,
