@@ -389,7 +389,7 @@ namespace IOComponents.ModelAttributes
             m_dimension.SetOverrides(dimOverrides);
             // The viewport-colour mask flag is copied from the input dimension's mask colour
             // source. Without an input dimension it is false.
-            m_dimension.Value.MaskUsesViewportColor = m_input?.Value?.MaskColorSource == DimensionStyle.MaskType.MaskColor;
+            m_dimension.Value.MaskUsesViewportColor = m_input?.Value?.MaskColorSource == DimensionStyle.MaskType.BackgroundColor;
 
             // A given text override replaces the input dimension's text. Otherwise the existing
             // text is kept. Wrapping is reapplied because the new dimension object does not carry

@@ -331,9 +331,9 @@ namespace IOComponents.ModelAttributes
             var m_dimension = new GH_AngularDimension(dimension);
             m_dimension.SetOverrides(dimOverrides);
 
-            // True only when the input dimension used a mask colour source. A newly built
+            // True only when the input dimension used a background mask. A newly built
             // dimension gets false.
-            m_dimension.Value.MaskUsesViewportColor = (initialDimension?.Value?.MaskColorSource == DimensionStyle.MaskType.MaskColor);
+            m_dimension.Value.MaskUsesViewportColor = (initialDimension?.Value?.MaskColorSource == DimensionStyle.MaskType.BackgroundColor);
 
             // Text from the input takes priority. When no text is given, the previous dimension's
             // text is kept.

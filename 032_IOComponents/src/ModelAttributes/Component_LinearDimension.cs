@@ -299,7 +299,7 @@ namespace IOComponents.ModelAttributes
             m_dimension.SetOverrides(dimOverrides);
             // Mask colour, text and wrapping are copied from the incoming dimension because a
             // rebuilt or default dimension would not carry them.
-            m_dimension.Value.MaskUsesViewportColor = linearDimension?.Value?.MaskColorSource == DimensionStyle.MaskType.MaskColor;
+            m_dimension.Value.MaskUsesViewportColor = linearDimension?.Value?.MaskColorSource == DimensionStyle.MaskType.BackgroundColor;
 
             // A supplied text override wins. Otherwise the incoming dimension's text is kept,
             // which is null when there is no incoming dimension.
