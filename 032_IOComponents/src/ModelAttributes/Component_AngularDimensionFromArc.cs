@@ -217,8 +217,8 @@ namespace IOComponents.ModelAttributes
         protected override void SolveInstance(IGH_DataAccess DA)
         {
             int inputIndex = 0;
-            // The dimension input is the only one whose absence stops the solve; every other input
-            // may be missing and leaves its variable null.
+            // Only a failed read of the dimension input stops the solve; every input may be
+            // missing and leaves its variable null.
             if (!TryGetData(DA, inputs[inputIndex++].Param.Name, out GH_AngularDimension m_inputDimension))
                 return;
 
@@ -297,7 +297,7 @@ namespace IOComponents.ModelAttributes
 
             // The mask flag is only ever copied from an input dimension. A newly built dimension
             // always gets false.
-            m_dimension.Value.MaskUsesViewportColor = m_inputDimension?.Value?.MaskColorSource == Rhino.DocObjects.DimensionStyle.MaskType.MaskColor;
+            m_dimension.Value.MaskUsesViewportColor = m_inputDimension?.Value?.MaskColorSource == Rhino.DocObjects.DimensionStyle.MaskType.BackgroundColor;
             // An explicit text override wins, otherwise the input's formula is kept. The result is
             // null when neither exists.
             m_dimension.Value.TextFormula = m_textOverride ?? m_inputDimension?.Value?.TextFormula;
