@@ -275,10 +275,6 @@ namespace IOComponents.ModelAttributes
                 dimensionLocation = arc.MidPoint;
 
                 dimension.AdjustFromPoints(plane, center, lineA.Value.To, lineB.Value.To, dimensionLocation.Value);
-                // The second call runs with the same plane and location but the lines' start
-                // points. Its results replace those of the call above, so removing either call
-                // changes the output.
-                dimension.AdjustFromPoints(plane, center, lineA.Value.From, lineB.Value.From, dimensionLocation.Value);
             }
 
             var m_dimension = new GH_AngularDimension(dimension);
@@ -286,7 +282,7 @@ namespace IOComponents.ModelAttributes
 
             // When there is no source dimension this comparison is false, so mask colour does not
             // follow the viewport.
-            m_dimension.Value.MaskUsesViewportColor = sourceDimension?.Value?.MaskColorSource == DimensionStyle.MaskType.MaskColor;
+            m_dimension.Value.MaskUsesViewportColor = sourceDimension?.Value?.MaskColorSource == DimensionStyle.MaskType.BackgroundColor;
             // An explicit override wins. Otherwise the source text is kept, and with no source the
             // text stays null.
             m_dimension.Value.PlainText = textOverride ?? sourceDimension?.Value?.PlainText;
