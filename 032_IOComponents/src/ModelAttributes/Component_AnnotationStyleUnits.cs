@@ -554,9 +554,9 @@ namespace IOComponents.ModelAttributes
             // integer code, or as null when unset.
             TrySetData(DA, outputs[outIndex++].Param.Name, () => current.LengthZeroSuppression == null ? (int?)null : (int?)(Rhino.DocObjects.DimensionStyle.ZeroSuppression)current.LengthZeroSuppression);
             TrySetData(DA, outputs[outIndex++].Param.Name, () => current.StackFractionFormat == null ? (int?)null : (int?)(Rhino.DocObjects.DimensionStyle.StackDisplayFormat)current.StackFractionFormat);
-            // The stored fraction is output as is, not converted back to a percentage. An input of
-            // 70 therefore comes out as 0.7.
-            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.StackHeightScale);
+            // The stored fraction is converted back to a percentage for output. An input of
+            // 70 therefore comes out as 70.
+            TrySetData(DA, outputs[outIndex++].Param.Name, () => current.StackHeightScale * 100.0);
             TrySetData(DA, outputs[outIndex++].Param.Name, () => current.AngleFormat == null ? (int?)null : (int?)(Rhino.DocObjects.DimensionStyle.AngleDisplayFormat)current.AngleFormat);
             TrySetData(DA, outputs[outIndex++].Param.Name, () => current.AngleResolution);
             TrySetData(DA, outputs[outIndex++].Param.Name, () => current.AngleRoundoff);
