@@ -149,7 +149,7 @@ namespace IOComponents.ModelAttributes
       // with its ReferenceID kept; any change below would otherwise alter the caller's data.
       var duplicate = anyInput ? baseAnno.DuplicateAnnotation() : baseAnno;
       // The overrides are read before any change, so the settings outputs report the input's
-      // overrides when nothing is set, and the starting point for merging when something is.
+      // overrides when nothing is set; when something is, they are read again below before merging.
       var dimOverrides = duplicate.GetOverrides();
 
       if (anyInput)
@@ -191,6 +191,9 @@ namespace IOComponents.ModelAttributes
         {
           duplicate.Value.WrapText();
         }
+
+        // Read again so the merge starts from the style, scale and text set above.
+        dimOverrides = duplicate.GetOverrides();
 
         // Each settings group writes only into the shared override set; where two groups touch the
         // same field, the later call wins, so this order decides precedence.
