@@ -28,10 +28,10 @@ namespace IOComponents.ModelAttributes
                 // When matching is case-insensitive, the candidate is lowercased here and the
                 // search value was already lowercased in SolveInstance. Both sides must use the
                 // same casing for the test to work.
-                if (!caseMatching.Value)
+                if (caseMatching != true)
                     item = item.ToLower();
 
-                return item.Contains(value, caseMatching.Value, culture);
+                return item.Contains(value, caseMatching == true, culture);
             }
             internal bool IsNotContained(IGH_Goo x)
             {
