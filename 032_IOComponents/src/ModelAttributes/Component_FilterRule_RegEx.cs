@@ -107,9 +107,9 @@ namespace IOComponents.ModelAttributes
             // parameter's default.
             caseMatching ??= true;
 
-            // When matching ignores case, both the pattern and the text are upper-cased, and
+            // When matching ignores case, the text is upper-cased, and
             // IgnoreCase is also set further down.
-            var lowerCasePattern = caseMatching.Value ? pattern : pattern.ToUpperInvariant();
+            var lowerCasePattern = pattern;
 
             i = 0;
             TrySetData(DA, outputs[i++].Param.Name,
