@@ -105,12 +105,12 @@ namespace IOComponents.ModelAttributes
         if(m_projCrv is not null)
         {
           leaderCurve = m_projCrv;
-          // Polylines keep their vertices. Cubic rational curves use their control points
+          // Polylines keep their vertices. Non-rational cubic curves use their control points
           // directly; other non-cubic or rational curves are refit to degree 3 within document
           // tolerance so the control points can drive a spline leader.
           if (m_projCrv.IsPolyline())
             leaderPts.AddRange(m_projCrv.ToPolyline(DocumentTolerance(), DocumentAngleTolerance(), 0.1, 0)?.ToPolyline());
-          else if (m_projCrv.Degree == 3 && m_projCrv.ToNurbsCurve().IsRational)
+          else if (m_projCrv.Degree == 3 && !m_projCrv.ToNurbsCurve().IsRational)
             leaderPts.AddRange(m_projCrv.ToNurbsCurve()?.Points.Select(pt => pt.Location));
           else
           {
@@ -131,9 +131,8 @@ namespace IOComponents.ModelAttributes
       // on the chosen plane is used.
       var m_leader = _leader?.DuplicateLeader() ?? new GH_Leader(leader);
       m_leader.Value.PlainText = text ?? m_leader.Value.PlainText;
-      // leaderPts is never null, so with no Curve input this assigns an empty array and does not
-      // keep the incoming leader's points.
-      m_leader.Value.Points3D = leaderPts?.ToArray() ?? m_leader.Value.Points3D;
+      // With no Curve input leaderPts is empty, so the incoming leader's points are kept.
+      m_leader.Value.Points3D = leaderPts.Count > 0 ? leaderPts.ToArray() : m_leader.Value.Points3D;
       // Default curve style follows the input curve: a non-polyline curve gives Spline, while a
       // polyline or no curve at all gives Polyline. The Leader Settings block further down can
       // still overwrite this choice.
