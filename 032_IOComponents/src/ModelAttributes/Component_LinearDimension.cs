@@ -326,8 +326,8 @@ namespace IOComponents.ModelAttributes
             index = 0;
             TrySetData(DA, outputs[index++].Param.Name, () => m_dimension);
             TrySetData(DA, outputs[index++].Param.Name, () => dimLine);
-            TrySetData(DA, outputs[index++].Param.Name, () => arrow1End);
-            TrySetData(DA, outputs[index++].Param.Name, () => arrow2End);
+            TrySetData(DA, outputs[index++].Param.Name, () => dimPt1);
+            TrySetData(DA, outputs[index++].Param.Name, () => dimPt2);
             // The user text is output, not the computed length, so this output stays empty when no
             // override text was set.
             TrySetData(DA, outputs[index++].Param.Name, () => m_dimension.Value.PlainUserText);
