@@ -87,14 +87,12 @@ namespace IOComponents.ModelAttributes
 
                 if (_shader is object)
                 {
-                    // Notes, tags and the render material are all taken from this single guess and
-                    // copied before the using block disposes it.
-                    using (RenderMaterial renderMaterial = _shader.MaterialBestGuess())
-                    {
-                        attributes.Notes = renderMaterial.Notes;
-                        attributes.Tags = renderMaterial.Tags;
-                        attributes.RenderMaterial = renderMaterial;
-                    }
+                    // Notes, tags and the render material are all taken from this single guess,
+                    // which stays alive so the material built below can use it.
+                    RenderMaterial renderMaterial = _shader.MaterialBestGuess();
+                    attributes.Notes = renderMaterial.Notes;
+                    attributes.Tags = renderMaterial.Tags;
+                    attributes.RenderMaterial = renderMaterial;
                 }
 
                 // The rebuilt material replaces the input, so every output below reflects the
