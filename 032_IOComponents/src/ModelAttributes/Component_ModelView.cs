@@ -134,7 +134,7 @@ namespace IOComponents.ModelAttributes
       // a zero or negative near value from the input is not passed on.
       if (viewportInfo.SetFrustum(xExtents.Value.Min, xExtents.Value.Max, yExtents.Value.Min, yExtents.Value.Max,
         Math.Max(zExtents.Value.Min, viewportInfo.IsPerspectiveProjection ? viewportInfo.PerspectiveMinNearDist : 1E-09), zExtents.Value.Max))
-        viewportInfo.ScreenPort = new Rectangle(0, 0, viewportInfo.ScreenPort.Width, (int)Math.Round(viewportInfo.ScreenPort.Width * viewportInfo.FrustumAspect));
+        viewportInfo.ScreenPort = new Rectangle(0, 0, viewportInfo.ScreenPort.Width, (int)Math.Round(viewportInfo.ScreenPort.Width / viewportInfo.FrustumAspect));
 
       // A supplied title replaces the source view's title; otherwise the source title is kept,
       // which is null for a new view.
