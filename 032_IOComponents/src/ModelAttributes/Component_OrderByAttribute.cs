@@ -108,7 +108,7 @@ namespace IOComponents.ModelAttributes
 
                     // Each distinct value becomes one sorted key holding the items that share it,
                     // so output order follows the default comparer of the key objects.
-                    var values = new SortedDictionary<object, List<GH_ModelContent>>();
+                    var values = new SortedDictionary<object, List<GH_ModelContent>>(Comparer<object>.Create(CompareKeys));
                     // With no content or a blank key, nothing is grouped but both outputs are
                     // still set, as empty lists.
                     if (contents.Length > 0 && !string.IsNullOrWhiteSpace(keyParam.Value))
@@ -215,8 +215,9 @@ namespace IOComponents.ModelAttributes
                     // items whose value was missing or blank.
                     TrySetDataList(DA, outputs[i++].Param.Name, () => values.Keys.Select(x => Equals(x, string.Empty) ? null : x));
                 }
-                catch
+                catch (Exception e)
                 {
+                    AddRuntimeMessage(GH_RuntimeMessageLevel.Error, e.Message);
                 }
             }
         }
@@ -261,6 +262,15 @@ namespace IOComponents.ModelAttributes
                 source.Description = "The user text key to use as the sorting criteria";
                 ExpireSolution(true);
             }
+        }
+
+        private static int CompareKeys(object x, object y)
+        {
+            var tx = x.GetType();
+            var ty = y.GetType();
+            if (tx != ty)
+                return string.CompareOrdinal(tx.AssemblyQualifiedName, ty.AssemblyQualifiedName);
+            return Comparer<object>.Default.Compare(x, y);
         }
 
         private static readonly ParamDefinition[] inputs;
