@@ -394,7 +394,7 @@ namespace IOComponents.ModelAttributes
             // A given text override replaces the input dimension's text. Otherwise the existing
             // text is kept. Wrapping is reapplied because the new dimension object does not carry
             // that state.
-            m_dimension.Value.PlainText = m_text ?? m_input?.Value?.PlainText;
+            m_dimension.Value.PlainText = m_text ?? m_input?.Value?.PlainUserText;
             if (m_input?.Value?.TextIsWrapped == true)
             {
                 m_dimension.Value.WrapText();

@@ -285,7 +285,7 @@ namespace IOComponents.ModelAttributes
             m_dimension.Value.MaskUsesViewportColor = sourceDimension?.Value?.MaskColorSource == DimensionStyle.MaskType.BackgroundColor;
             // An explicit override wins. Otherwise the source text is kept, and with no source the
             // text stays null.
-            m_dimension.Value.PlainText = textOverride ?? sourceDimension?.Value?.PlainText;
+            m_dimension.Value.PlainText = textOverride ?? sourceDimension?.Value?.PlainUserText;
             if (sourceDimension?.Value?.TextIsWrapped == true) m_dimension.Value.WrapText();
 
 

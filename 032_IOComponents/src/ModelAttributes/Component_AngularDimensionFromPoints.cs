@@ -337,7 +337,7 @@ namespace IOComponents.ModelAttributes
 
             // Text from the input takes priority. When no text is given, the previous dimension's
             // text is kept.
-            m_dimension.Value.PlainText = (text ?? initialDimension?.Value?.PlainText);
+            m_dimension.Value.PlainText = (text ?? initialDimension?.Value?.PlainUserText);
             // Reapplies wrapping only when the input dimension had wrapped text.
             if (initialDimension?.Value?.TextIsWrapped == true)
             {

@@ -303,7 +303,7 @@ namespace IOComponents.ModelAttributes
 
             // A supplied text override wins. Otherwise the incoming dimension's text is kept,
             // which is null when there is no incoming dimension.
-            m_dimension.Value.PlainText = textOverride ?? linearDimension?.Value?.PlainText;
+            m_dimension.Value.PlainText = textOverride ?? linearDimension?.Value?.PlainUserText;
 
             if (linearDimension?.Value?.TextIsWrapped == true)
             {

@@ -290,7 +290,7 @@ public class Component_OrdinateDimension : ZuiComponent
         m_dimension.SetOverrides(overrides);
         // A null text override keeps the existing dimension's text; when there is none, the text
         // stays empty and the measured distance is shown.
-        m_dimension.Value.PlainText = pt ?? m_ordinate_dimension?.Value?.PlainText;
+        m_dimension.Value.PlainText = pt ?? m_ordinate_dimension?.Value?.PlainUserText;
         // Wrapping is not carried by the constructor, so it is re-applied when the source
         // dimension had wrapped text.
         if (m_ordinate_dimension?.Value?.TextIsWrapped is true)

@@ -358,7 +358,7 @@ namespace IOComponents.ModelAttributes
             m_dimension.Value.MaskUsesViewportColor = inputDimension?.Value?.MaskColorSource == DimensionStyle.MaskType.MaskColor;
 
             // If the text is not null overwrite the default text
-            m_dimension.Value.PlainText = m_textOverride ?? inputDimension?.Value?.PlainText;
+            m_dimension.Value.PlainText = m_textOverride ?? inputDimension?.Value?.PlainUserText;
 
             // Wrapping is reapplied after the text is set, because assigning PlainText would
             // otherwise leave the new text unwrapped.
