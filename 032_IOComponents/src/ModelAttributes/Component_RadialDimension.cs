@@ -355,7 +355,7 @@ namespace IOComponents.ModelAttributes
 
             // The mask flag is copied from the incoming dimension only. Without an input dimension
             // it is always false.
-            m_dimension.Value.MaskUsesViewportColor = inputDimension?.Value?.MaskColorSource == DimensionStyle.MaskType.MaskColor;
+            m_dimension.Value.MaskUsesViewportColor = inputDimension?.Value?.MaskColorSource == DimensionStyle.MaskType.BackgroundColor;
 
             // If the text is not null overwrite the default text
             m_dimension.Value.PlainText = m_textOverride ?? inputDimension?.Value?.PlainUserText;
