@@ -177,9 +177,9 @@ namespace IOComponents.ModelAttributes
             m_textEntity.Value.MaskUsesViewportColor = bind?.Value?.MaskColorSource == MaskType.MaskColor; // Opinionated override, it just feels better to use viewport color this way
             // With no text input and no bound entity, the text falls back to "Abc".
             m_textEntity.Value.PlainText = text ?? bind?.Value?.PlainText ?? "Abc";
-            // Wrapping is re-applied only when the bound entity was wrapped; a wrap flag coming
-            // only from text settings is stored but WrapText is not called here.
-            if (bind?.Value?.TextIsWrapped == true)
+            // Wrapping is re-applied whenever the resolved entity is wrapped, whichever source
+            // supplied the flag.
+            if (m_textEntity.Value.TextIsWrapped)
             {
                 m_textEntity.Value.WrapText();
             }
