@@ -233,7 +233,7 @@ namespace IOComponents.ModelAttributes.Components {
             if (!_Content.TryGetValue(doc, out var data)) {
                 _Content.Add(doc, data = (ModelContentTracking.CollectTrackedContent(doc), new HashSet<Guid>()));
             }
-            if (!data.branches.TryGetValue(_AuthorityId, out var content)) {
+            if (_AuthorityId == null || !data.branches.TryGetValue(_AuthorityId, out var content)) {
                 return null;
             }
             // Only branches that were read during this solution are purged, so content of
