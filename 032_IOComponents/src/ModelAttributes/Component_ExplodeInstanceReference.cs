@@ -53,8 +53,8 @@ namespace IOComponents.ModelAttributes
             // A missing or invalid instance gives no output rather than an error.
             if (blockRef == null || !blockRef.IsValid) { return; }
 
-            // A definition with a null object collection ends the solve before the output is set.
-            if (blockRef.InstanceDefinition.Objects==null) { return; }
+            // No definition, or a null object collection, ends the solve before the output is set.
+            if (blockRef.InstanceDefinition?.Objects==null) { return; }
 
             int outputParamIndex = 0;
             // The explode runs inside the delegate that TrySetDataList receives.

@@ -130,7 +130,7 @@ namespace IOComponents.ModelAttributes.Components
             if (!iref.IsGeometryLoaded)
                 iref.LoadGeometry();
 
-            if (!iref.InstanceDefinition.IsGeometryLoaded)
+            if (iref.InstanceDefinition != null && !iref.InstanceDefinition.IsGeometryLoaded)
                 iref.InstanceDefinition.LoadGeometry();
 
 
