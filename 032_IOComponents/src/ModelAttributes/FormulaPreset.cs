@@ -93,6 +93,7 @@ namespace IOComponents.ModelAttributes
                         switch (obj.ObjectType)
                         {
                             case ObjectType.Curve:
+                            case ObjectType.Extrusion:
                             case ObjectType.Surface:
                             case ObjectType.Hatch:
                             case ObjectType.Mesh:

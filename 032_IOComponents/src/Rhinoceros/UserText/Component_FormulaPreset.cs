@@ -156,6 +156,7 @@ namespace IOComponents.Rhinoceros.UserText
                     switch (model.ObjectType)
                     {
                         case Rhino.DocObjects.ObjectType.Curve:
+                        case Rhino.DocObjects.ObjectType.Extrusion:
                         case Rhino.DocObjects.ObjectType.Surface:
                         case Rhino.DocObjects.ObjectType.Hatch:
                         case Rhino.DocObjects.ObjectType.Mesh:
