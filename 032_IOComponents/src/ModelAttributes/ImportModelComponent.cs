@@ -167,7 +167,7 @@ namespace IOComponents.ModelAttributes
             if (_currentDocs.TryGetValue(uri, out fileReference))
             {
                 document = fileReference.Document;
-                return true;
+                return document != null;
             }
 
 
@@ -201,7 +201,7 @@ namespace IOComponents.ModelAttributes
 
                 // The stale document is disposed. The entry is still stored, with a null Document,
                 // so later lookups in this solution reach the early return above. Those lookups
-                // then hand back null with a true result.
+                // then hand back null with a false result.
                 fileReference.Document?.Dispose();
                 fileReference.Document = null;
                 _currentDocs[uri] = fileReference;
