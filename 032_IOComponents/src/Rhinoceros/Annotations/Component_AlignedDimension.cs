@@ -319,10 +319,13 @@ namespace IOComponents.Rhinoceros.Annotations
               if (perpTest.Length < RhinoMath.ZeroTolerance)
                 return;
 
-              // Without a plane, the in-plane normal is any vector perpendicular to A→B, so the
-              // dimension's orientation around that line follows from that helper and not from the
-              // input.
-              normDimLine = GH_AnnotationBase.PerpVector(perpTest, 1e-9);
+              // Without a plane, the in-plane normal comes from the existing dimension's plane.
+              // With no dimension, or when A→B lies along that plane's normal, it is any vector
+              // perpendicular to A→B, so the orientation follows from that helper.
+              if (dimension?.Value is not null)
+                normDimLine = Vector3d.CrossProduct(dim.Plane.ZAxis, perpTest);
+              if (normDimLine.Length < RhinoMath.ZeroTolerance)
+                normDimLine = GH_AnnotationBase.PerpVector(perpTest, 1e-9);
             }
 
             // The dimension plane is rebuilt with its origin at A and its X axis along A→B, which
