@@ -106,6 +106,8 @@ namespace IOComponents.Rhinoceros.Annotations
                         // Angles are taken from 2D points in the dimension plane, so Atan2 gives
                         // them relative to the plane X axis, in the range -pi to pi.
                         var i = new Interval(Math.Atan2(p0.Y, p0.X), Math.Atan2(p1.Y, p1.X));
+                        if (i.T1 < i.T0)
+                            i.T1 += 2.0 * Math.PI;
 
                         // The rebuilt arc has radius r, the dimension line distance, so a later
                         // nonzero offset is added on top of the current one.
