@@ -124,6 +124,12 @@ namespace IOComponents.Rhinoceros.Annotations
                     else lineB = lineA;
                 }
 
+                if (!lineA.HasValue || !lineB.HasValue)
+                {
+                    AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Input lines are needed to define the angle.");
+                    return;
+                }
+
                 if (plane.HasValue)
                 {
                     // An input plane flattens both lines onto it before the angle plane is found.
