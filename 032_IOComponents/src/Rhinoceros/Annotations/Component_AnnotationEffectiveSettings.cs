@@ -121,13 +121,13 @@ namespace IOComponents.Rhinoceros.Annotations
                 // These values are read from the source's style before duplicating, so the copy
                 // gets them as overrides even when its own values differ.
                 var style = annotation.Style;
-                var dimensionScale = annotation.Style.DimensionScale;
-                var text = annotation.Style.TextSettings;
-                var dimension = annotation.Style.DimensionSettings;
-                var arrow = annotation.Style.ArrowSettings; 
-                var units = annotation.Style.UnitsSettings; 
-                var leader = annotation.Style.LeaderSettings; 
-                var tolerance = annotation.Style.ToleranceSettings;
+                var dimensionScale = style?.DimensionScale;
+                var text = style?.TextSettings;
+                var dimension = style?.DimensionSettings;
+                var arrow = style?.ArrowSettings; 
+                var units = style?.UnitsSettings; 
+                var leader = style?.LeaderSettings; 
+                var tolerance = style?.ToleranceSettings;
 
                 var output = reset ? annotation.DuplicateAnnotation() : annotation;
 
