@@ -182,7 +182,7 @@ namespace IOComponents.Rhinoceros.Annotations
                 if (centermarkStyle.HasValue) overrides.CentermarkStyle = centermarkStyle;
                 // Only the first character of the string is used. For example, ",x" sets the
                 // separator to ','.
-                if (decimalSeparator != null) overrides.DecimalSeparator = decimalSeparator[0];
+                if (!string.IsNullOrEmpty(decimalSeparator)) overrides.DecimalSeparator = decimalSeparator[0];
 
                 // The "as" cast gives null if ToModelData returns some other type. The output
                 // block then writes nothing.
