@@ -292,9 +292,9 @@ namespace IOComponents.Rhinoceros.Annotations
 				TrySetData(DA, outputs[j++].Param.Name, () => textSettings.TextHeight);
 				TrySetData(DA, outputs[j++].Param.Name, () => textSettings.TextGap);
 				// Reverses the mask encoding from the input side. An unset DrawTextMask gives
-				// null. A set MaskColorSource gives source + 1, so (MaskType)1 gives 2. Otherwise
-				// DrawTextMask alone gives 1 or 0.
-				TrySetData(DA, outputs[j++].Param.Name, () => textSettings.DrawTextMask.HasValue ? (int?)(textSettings.MaskColorSource.HasValue ? (byte)(textSettings.MaskColorSource.Value + 1) : (textSettings.DrawTextMask.Value ? 1 : 0)) : default);
+				// null. A false DrawTextMask gives 0. When true, a set MaskColorSource gives
+				// source + 1, so (MaskType)1 gives 2; otherwise it gives 1.
+				TrySetData(DA, outputs[j++].Param.Name, () => textSettings.DrawTextMask.HasValue ? (int?)(textSettings.DrawTextMask.Value ? (textSettings.MaskColorSource.HasValue ? (byte)(textSettings.MaskColorSource.Value + 1) : 1) : 0) : default);
 				TrySetData(DA, outputs[j++].Param.Name, () => textSettings.MaskColor);
 				TrySetData(DA, outputs[j++].Param.Name, () => textSettings.MaskOffset);
 				TrySetData(DA, outputs[j++].Param.Name, () => textSettings.MaskFrame);
