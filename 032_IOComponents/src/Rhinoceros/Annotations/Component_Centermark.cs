@@ -289,6 +289,11 @@ namespace IOComponents.Rhinoceros.Annotations
                             {
                                 using (var amp = AreaMassProperties.Compute(curve))
                                 {
+                                    if (amp == null)
+                                    {
+                                        AddRuntimeMessage(GH_RuntimeMessageLevel.Remark, "Failed to found a curve center if no Parameter is provided.");
+                                        return;
+                                    }
                                     curve_plane = new Plane(amp.Centroid, curve_plane.XAxis, Vector3d.CrossProduct(centermarkPlane.ZAxis, curve_plane.XAxis));
                                     value = new Centermark(plane ?? curve_plane, curve_plane.Origin, double.NaN);
                                 }
