@@ -60,10 +60,10 @@ namespace IOComponents.Rhinoceros.Annotations
                 }
                 using (var nurbs = curve.ToNurbsCurve())
                 {
-                    // A cubic rational NURBS already has the control points wanted, so they are
+                    // A cubic non-rational NURBS already has the control points wanted, so they are
                     // taken directly. Any other curve is refitted to degree 3 within document
                     // tolerance. If the fit fails, the curve counts as unusable.
-                    if (nurbs.Degree == 3 && nurbs.IsRational)
+                    if (nurbs.Degree == 3 && !nurbs.IsRational)
                     {
                         points = nurbs.Points.Select(pt => pt.Location).ToArray();
                     }
