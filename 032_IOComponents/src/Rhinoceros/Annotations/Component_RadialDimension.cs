@@ -90,8 +90,8 @@ namespace IOComponents.Rhinoceros.Annotations
             {
                 // Out-of-range integers are clamped into the enum span rather than rejected:
                 // anything below Diameter becomes Diameter, anything above Radius becomes Radius.
-                // A missing type defaults to Radius.
-                type = (type ?? Rhino.Geometry.AnnotationType.Radius) switch
+                // A missing type keeps the incoming dimension's type, or defaults to Radius.
+                type = (type ?? (dimension?.Value?.IsDiameterDimension == true ? Rhino.Geometry.AnnotationType.Diameter : Rhino.Geometry.AnnotationType.Radius)) switch
                 {
                     < Rhino.Geometry.AnnotationType.Diameter => Rhino.Geometry.AnnotationType.Diameter,
                     > Rhino.Geometry.AnnotationType.Radius => Rhino.Geometry.AnnotationType.Radius,
@@ -115,7 +115,11 @@ namespace IOComponents.Rhinoceros.Annotations
                 // Editing works on a shallow duplicate so the incoming dimension is not mutated.
                 // Without an input dimension a new one is made with all three points at the
                 // origin, and the geometry block below places them.
-                var radial = (dimension?.Value.DuplicateShallow() as RadialDimension) ?? new RadialDimension(type.Value, pl, Point3d.Origin, Point3d.Origin, Point3d.Origin);
+                var radial = dimension?.Value.DuplicateShallow() as RadialDimension;
+                // A different Dimension Type rebuilds the dimension from its current points and text.
+                if (radial is not null && radial.IsDiameterDimension != (type.Value == Rhino.Geometry.AnnotationType.Diameter) && radial.Get3dPoints(out Point3d oldCenter, out Point3d oldRadius, out Point3d oldDimline, out Point3d _))
+                    radial = new RadialDimension(type.Value, radial.Plane, oldCenter, oldRadius, oldDimline) { RichText = radial.RichText };
+                radial ??= new RadialDimension(type.Value, pl, Point3d.Origin, Point3d.Origin, Point3d.Origin);
                 radial.Plane = pl;
 
                 if (crv is not null || crvPt.HasValue || dimLocation.HasValue)
