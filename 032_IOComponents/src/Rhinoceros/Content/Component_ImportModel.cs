@@ -261,9 +261,11 @@ namespace IOComponents.Rhinoceros.Content
         }
         else if (!(import ?? false))
           AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, $"File '{uri}' has changed since last time it was imported.");
-        _currentDocs[uri] = document;
         if (!import.HasValue)
+        {
+          _currentDocs[uri] = document;
           return true;
+        }
       }
       else if (!import.HasValue)
         AddRuntimeMessage(GH_RuntimeMessageLevel.Blank, $"File '{uri}' is not imported." + Environment.NewLine + "Use the 'Import' button to effectively import");
