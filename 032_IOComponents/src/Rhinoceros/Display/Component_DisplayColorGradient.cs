@@ -176,15 +176,14 @@ namespace IOComponents.Rhinoceros.Display
         // 1, so 1.0 stays 1.0 and a stored -3.0 becomes 3.0.
         var rep = repeat != null ? Math.Max(Math.Abs(repeat.Value), 1.0) : Math.Abs(gradient.Repeat);
 
-        // An odd type index leaves wrap as read from the old sign; only 2 and 4 set it, so
-        // switching from wrapped to reflected needs a new repeat to take effect.
+        // Types 1 to 4 set or clear wrap; type 0 leaves wrap as read from the old sign.
         if (type != null)
           gradient.GradientType = ToGradientType(type.Value, ref wrap);
 
-        // The sign is only rewritten when a repeat is supplied, so a type change alone never flips
-        // an existing repeat's wrapping.
-        if (repeat != null)
-          gradient.Repeat = rep * (wrap ? -1.0 : 1.0);
+        // The sign is rewritten when a repeat or a type is supplied, so a type change alone can flip
+        // an existing repeat's wrapping. A wrapped repeat is at least 1, so its sign holds the wrap.
+        if (repeat != null || type != null)
+          gradient.Repeat = wrap ? -Math.Max(rep, 1.0) : rep;
 
         if (start != null) gradient.StartPoint = start.Value;
         if (end   != null) gradient.EndPoint   = end.Value;
@@ -223,7 +222,7 @@ namespace IOComponents.Rhinoceros.Display
     }
 
     /// <summary>
-    /// Maps the 0 to 4 index to a type and sets wrapped for 2 and 4; 0 and any other value give
+    /// Maps the 0 to 4 index to a type, sets wrapped for 2 and 4 and clears it for 1 and 3; 0 and any other value give
     /// None without touching wrapped.
     /// </summary>
     private static GradientType ToGradientType(int index, ref bool wrapped)
@@ -232,10 +231,10 @@ namespace IOComponents.Rhinoceros.Display
       {
         default: return GradientType.None;
 
-        case 1: return GradientType.Linear;
+        case 1: wrapped = false; return GradientType.Linear;
         case 2: wrapped = true; return GradientType.Linear;
 
-        case 3: return GradientType.Radial;
+        case 3: wrapped = false; return GradientType.Radial;
         case 4: wrapped = true; return GradientType.Radial;
       }
     }
