@@ -220,10 +220,13 @@ namespace IOComponents.Rhinoceros.Drafting
             if (string.IsNullOrEmpty(layerName))
                 return null;
 
-            if (!Layers.TryGetValue(layerName, out var layer))
-                Layers[layerName] = layer = new ModelLayer.Attributes { Path = layerName };
+            lock (Layers)
+            {
+                if (!Layers.TryGetValue(layerName, out var layer))
+                    Layers[layerName] = layer = new ModelLayer.Attributes { Path = layerName };
 
-            return layer;
+                return layer;
+            }
         }
 
         private void ComputeLabel(Instance drawing)
@@ -914,9 +917,9 @@ namespace IOComponents.Rhinoceros.Drafting
 
                     var tag = seg.ParentCurve.SourceObject;
                     var geo = seg.CurveGeometry.DuplicateCurve();
-                    // Segments whose parent curve is of type Silhouette are routed to the tangent
+                    // Segments whose parent curve is of type Tangent are routed to the tangent
                     // buckets.
-                    bool tangent = seg.ParentCurve.SilhouetteType == SilhouetteType.Silhouette;
+                    bool tangent = seg.ParentCurve.SilhouetteType == SilhouetteType.Tangent;
                     var gooGeo = GH_Convert.ToGeometricGoo(geo);
                     if (gooGeo is null
                         || !gooGeo.IsValid)
