@@ -1011,7 +1011,7 @@ namespace IOComponents.Rhinoceros.Drafting
 
             // Inflate bbox
             bbox.Inflate(5);
-            var planeSurface = PlaneSurface.CreateThroughBox(plane, something.Value);
+            var planeSurface = PlaneSurface.CreateThroughBox(plane, bbox);
 
             if (planeSurface is null || !planeSurface.IsValid)
             {
@@ -1074,12 +1074,12 @@ namespace IOComponents.Rhinoceros.Drafting
                     pointIntersections = FindCurvePlaneIntersections(obj.Geometry, plane, absTolerance);
                     break;
             }
-            if (curveIntersections is null || curveIntersections.Length == 0)
-                return;
             // Try to join and close brep faces
-            curveIntersections = Curve.JoinCurves(curveIntersections, absTolerance);
+            if (curveIntersections is object && curveIntersections.Length > 0)
+                curveIntersections = Curve.JoinCurves(curveIntersections, absTolerance);
             if ((curveIntersections is null || curveIntersections.Length == 0) && (pointIntersections is null || pointIntersections.Length == 0))
                 return;
+            curveIntersections ??= new Curve[0];
             cutObjects.Add(obj);
 
             var style = obj.EffectiveSectionStyle(sectioner: sectioner);
@@ -1089,7 +1089,7 @@ namespace IOComponents.Rhinoceros.Drafting
             var userTextKey = (!(string.IsNullOrEmpty(sectioner.Name))) ? sectioner.Name.ToString() : "Unnamed Clipping Plane";
 
             // Create points
-            if (pointIntersections is object && pointIntersections.Length > 0)
+            if (pointIntersections is object && pointIntersections.Length > 0 && points is object)
             {
                 var pointLayer = this.GetOrCreateLayer(
                     doc,
@@ -1194,7 +1194,8 @@ namespace IOComponents.Rhinoceros.Drafting
                     crvModelData.Drafting = new ObjectDrafting(attributes);
                     crvModelData.Display = new ObjectDisplay(attributes2);
 
-                    hatchBoundaries.Add(crvModelData);
+                    if (hatchBoundaries is object)
+                        hatchBoundaries.Add(crvModelData);
                 }
             }
 
@@ -1217,6 +1218,7 @@ namespace IOComponents.Rhinoceros.Drafting
                     }
                     newCurveIntersections[i] = boundaryCurve;
                 }
+                newCurveIntersections = newCurveIntersections.Where(c => c is object).ToArray();
                 if (newCurveIntersections.Length == 0)
                     return;
                 Brep[] breps = Brep.CreatePlanarBreps(newCurveIntersections, absTolerance);
@@ -1274,7 +1276,8 @@ namespace IOComponents.Rhinoceros.Drafting
                     hatchAttr.Geometry = new GH_Hatch(hatch, hatchPattern) { BoundaryVisible = false, BackgroundColor = style?.BackgroundFillColor ?? Color.Transparent };
                     hatchAttr.Display = hatchDisplay;
                     hatchAttr.Drafting = hatchDrafting;
-                    hatches.Add(hatchAttr);
+                    if (hatches is object)
+                        hatches.Add(hatchAttr);
                 });
             }
         }
