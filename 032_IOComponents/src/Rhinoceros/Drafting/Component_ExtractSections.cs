@@ -212,13 +212,14 @@ namespace IOComponents.Rhinoceros.Drafting
                             hatches?.AddRange(childHatches.Select(hatch =>
                             {
                                 // Child results come back in the child's local space, so each one
-                                // is moved by childXform before it joins the parent lists.
-                                hatch.Attribs.Geometry = hatch.Geometry.Transform(childXform);
+                                // is moved by this instance's own model transform before it joins
+                                // the parent lists.
+                                hatch.Attribs.Geometry = hatch.Geometry.Transform(ircoo.ModelTransform);
                                 return hatch;
                             }));
                             curves?.AddRange(childCurves.Select(curve =>
                             {
-                                curve.Attribs.Geometry = curve.Geometry.Transform(childXform);
+                                curve.Attribs.Geometry = curve.Geometry.Transform(ircoo.ModelTransform);
                                 return curve;
                             }));
                         }
@@ -307,6 +308,7 @@ namespace IOComponents.Rhinoceros.Drafting
                     }
                 }
 
+                onlyClosed = onlyClosed.Where(c => c is object).ToArray();
                 if (onlyClosed.Length == 0) return;
 
                 // When no section style or hatch pattern is set, the fill falls back to a solid
