@@ -135,7 +135,7 @@ public class Component_LinesPattern : ZuiComponent
             var attributes = new ModelHatchLine.Attributes
             {
                Angle = line.Angle,
-               Base = (line.Origin * scale) - origin,
+               Base = (line.Origin * scale) + origin,
                Offset = new Vector2d(-line.Shift, line.Offset) * scale,
                Segments = line.Dashes.Select(x => x * scale).ToArray()
             };
