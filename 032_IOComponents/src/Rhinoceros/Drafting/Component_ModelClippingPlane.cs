@@ -127,7 +127,7 @@ namespace IOComponents.Rhinoceros.Drafting
                     // Size is a full width centred on the plane origin. A size of 4 gives the
                     // interval [-2, 2], and the Size output reports its length of 4 again.
                     var newSize1 = planeSize is null ? clippingPlane?.Value.GetExtents(0) ?? new Interval(-5, 5) : new Interval(-0.5 * planeSize.Value, 0.5 * planeSize.Value);
-                    var newSize2 = planeSize is null ? clippingPlane?.Value.GetExtents(0) ?? new Interval(-5, 5) : new Interval(-0.5 * planeSize.Value, 0.5 * planeSize.Value);
+                    var newSize2 = planeSize is null ? clippingPlane?.Value.GetExtents(1) ?? new Interval(-5, 5) : new Interval(-0.5 * planeSize.Value, 0.5 * planeSize.Value);
                     var newPlaneSurface = new PlaneSurface(newPlane, newSize1, newSize2);
                     newClippingPlane.Value = new ClippingPlaneSurface(newPlaneSurface);
                     // The surface's second direction is reversed after construction. Reading the
