@@ -187,8 +187,8 @@ namespace IOComponents.Rhinoceros.Drafting
                     }
                 }
 
-                Guid[] objectIds = new Guid[0];
-                int[] layerIndices = new int[0];
+                Guid[] objectIds = null;
+                int[] layerIndices = null;
 
                 if (objects != null)
                 {
@@ -222,7 +222,7 @@ namespace IOComponents.Rhinoceros.Drafting
                         var layerId = layer.Id;
                         // Layers are matched by id against the active document, and clipping
                         // participation stores the document layer index rather than the id.
-                        var docLayer = Instances.ActiveRhinoDoc.Layers.FindId(layerId.Value);
+                        var docLayer = layerId.HasValue ? Instances.ActiveRhinoDoc.Layers.FindId(layerId.Value) : null;
 
                         // An index of -1 means the layer has no place in the document table, so it
                         // is skipped with a warning like a missing layer.
@@ -241,7 +241,7 @@ namespace IOComponents.Rhinoceros.Drafting
 
                 // Participation is rewritten only when at least one id or layer index survived;
                 // empty or fully ignored inputs leave the plane's existing lists as they were.
-                if (objectIds.Length > 0 || layerIndices.Length > 0)
+                if (objectIds?.Length > 0 || layerIndices?.Length > 0)
                 {
                     clippingPlaneOutput.Value.GetClipParticipation(out var objectIdsIn, out var layerIndicesIn, out var excludeFlag);
 
@@ -252,9 +252,8 @@ namespace IOComponents.Rhinoceros.Drafting
                         excludeFlag = filter == ClippingFilter.ExcludeSelected;
                     }
 
-                    // Both arrays start as empty arrays and are never null, so the given lists
-                    // always replace the stored ones; an unconnected Objects input clears stored
-                    // object ids whenever layers are supplied, and the reverse also holds.
+                    // An array stays null when its input is unconnected, so the stored list is
+                    // kept for that input and only the supplied lists replace the stored ones.
                     clippingPlaneOutput.Value.SetClipParticipation(objectIds ?? objectIdsIn, layerIndices ?? layerIndicesIn, excludeFlag);
                 }
 
