@@ -69,11 +69,12 @@ namespace IOComponents.Rhinoceros.FileIO
         {
             // Title and Description keep values the caller set, and only empty or missing entries
             // are filled from the document name and notes.
-            if (!Options.TryGetString("Title", out var title) || string.IsNullOrEmpty(title))
-                Options["Title"] = document.Name ?? string.Empty;
+            var options = Options.Clone();
+            if (!options.TryGetString("Title", out var title) || string.IsNullOrEmpty(title))
+                options["Title"] = document.Name ?? string.Empty;
 
-            if (!Options.TryGetString("Description", out var description) || string.IsNullOrEmpty(description))
-                Options["Description"] = document.Notes ?? string.Empty;
+            if (!options.TryGetString("Description", out var description) || string.IsNullOrEmpty(description))
+                options["Description"] = document.Notes ?? string.Empty;
 
             var strings = document.Strings;
             for (int i = 0; i < strings.Count; i++)
@@ -81,14 +82,14 @@ namespace IOComponents.Rhinoceros.FileIO
                 // Each document user string becomes a "metadata:" key; for example, key "Author"
                 // maps to "metadata:Author", unless the caller already gave a non-empty value.
                 var metaKey = $"metadata:{strings.GetKey(i)}";
-                if (!Options.TryGetString(metaKey, out var metaValue) || string.IsNullOrEmpty(metaValue))
-                    Options[metaKey] = strings.GetValue(i);
+                if (!options.TryGetString(metaKey, out var metaValue) || string.IsNullOrEmpty(metaValue))
+                    options[metaKey] = strings.GetValue(i);
             }
 
-            // Model and page units are forced to millimeters before the base export runs.
+            // Model and page units are forced to millimeters before the export runs.
             document.AdjustModelUnitSystem(UnitSystem.Millimeters, true);
             document.AdjustPageUnitSystem(UnitSystem.Millimeters, true);
-            return base.Export(document, filePath);
+            return document.Export(filePath, options);
         }
     }
     internal sealed class ModelExporter_GLTF : ModelExporter_XXX
