@@ -3,6 +3,7 @@ using System.Drawing;
 using System.Linq;
 using Grasshopper;
 using Grasshopper.Kernel;
+using Grasshopper.Kernel.Types;
 using Grasshopper.Rhinoceros;
 using Grasshopper.Rhinoceros.Model;
 using Grasshopper.Rhinoceros.Model.Params;
@@ -145,7 +146,7 @@ namespace IOComponents.Rhinoceros.Query
 			// is enough, hence the break.
 			if (!nameData.IsEmpty)
 			{
-				foreach (var goo in nameData.AllData(true))
+				foreach (var goo in nameData.AllData(true).OfType<GH_String>())
 				{
 					if (PassFilter(newContent, goo.Value, nameParam) ||
 						PassFilter(oldContent, goo.Value, nameParam))

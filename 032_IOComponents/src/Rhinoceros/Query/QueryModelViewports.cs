@@ -118,7 +118,7 @@ namespace IOComponents.Rhinoceros.Query
 			// filter pattern; without filter data every relevant event expires it.
 			if (!nameData.IsEmpty)
 			{
-				foreach (var goo in nameData.AllData(true))
+				foreach (var goo in nameData.AllData(true).OfType<Grasshopper.Kernel.Types.GH_String>())
 				{
 					if (PassFilter(e.View, goo.Value, nameParam))
 					{
