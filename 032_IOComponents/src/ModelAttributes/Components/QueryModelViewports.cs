@@ -88,7 +88,7 @@ namespace IOComponents.ModelAttributes.Components
       RhinoView.Create += ViewTableEvent;
       RhinoView.Destroy += ViewTableEvent;
       RhinoView.Modified += ViewTableEvent;
-      RhinoView.Rename += ViewTableEvent;
+      RhinoView.Rename += ViewRenameEvent;
     }
 
     private void ViewTableEvent(object sender, ViewEventArgs e)
@@ -105,11 +105,18 @@ namespace IOComponents.ModelAttributes.Components
       }
     }
 
+    private void ViewRenameEvent(object sender, ViewEventArgs e)
+    {
+      // The previous name is not known here, so any rename of a model view expires it.
+      if (e.View.MainViewport.ViewportType == ViewportType.Model)
+        DocumentModified(e.View.Document);
+    }
+
     protected override void RemoveModelHandlers()
     {
       // Must detach exactly the handlers added in AddModelHandlers, or events keep firing into a
       // removed component.
-      RhinoView.Rename -= ViewTableEvent;
+      RhinoView.Rename -= ViewRenameEvent;
       RhinoView.Modified -= ViewTableEvent;
       RhinoView.Destroy -= ViewTableEvent;
       RhinoView.Create -= ViewTableEvent;

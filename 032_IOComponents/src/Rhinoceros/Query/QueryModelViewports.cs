@@ -83,17 +83,17 @@ namespace IOComponents.Rhinoceros.Query
 		{
 			base.AddModelHandlers();
 
-			// One handler serves create, destroy, modify and rename, since each can change the
-			// filtered list.
+			// One handler serves create, destroy and modify; rename has its own handler, since a
+			// rename can drop a view from the filtered list.
 			RhinoView.Create += ViewTableEvent;
 			RhinoView.Destroy += ViewTableEvent;
 			RhinoView.Modified += ViewTableEvent;
-			RhinoView.Rename += ViewTableEvent;
+			RhinoView.Rename += ViewRenameEvent;
 		}
 
 		protected override void RemoveModelHandlers()
 		{
-			RhinoView.Rename -= ViewTableEvent;
+			RhinoView.Rename -= ViewRenameEvent;
 			RhinoView.Modified -= ViewTableEvent;
 			RhinoView.Destroy -= ViewTableEvent;
 			RhinoView.Create -= ViewTableEvent;
@@ -131,6 +131,18 @@ namespace IOComponents.Rhinoceros.Query
 			{
 				DocumentModified(e.View.Document);
 			}
+		}
+
+		private void ViewRenameEvent(object sender, ViewEventArgs e)
+		{
+			// The previous name is not known here, so any rename of a standard view expires it.
+			if (e.View.MainViewport.ViewportType != ViewportType.Standard)
+				return;
+
+			if (!IsRelevantDocument(e.View.Document))
+				return;
+
+			DocumentModified(e.View.Document);
 		}
 	}
 }

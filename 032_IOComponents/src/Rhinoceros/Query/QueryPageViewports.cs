@@ -114,13 +114,13 @@ namespace IOComponents.Rhinoceros.Query
 
             RhinoView.Create += ViewTableEvent;
             RhinoView.Destroy += ViewTableEvent;
-            RhinoView.Rename += ViewTableEvent;
+            RhinoView.Rename += ViewRenameEvent;
         }
 
         protected override void RemoveModelHandlers()
         {
             // Handlers come off in the reverse order of AddModelHandlers.
-            RhinoView.Rename -= ViewTableEvent;
+            RhinoView.Rename -= ViewRenameEvent;
             RhinoView.Destroy -= ViewTableEvent;
             RhinoView.Create -= ViewTableEvent;
 
@@ -165,6 +165,13 @@ namespace IOComponents.Rhinoceros.Query
             {
                 DocumentModified(e.View.Document);
             }
+        }
+
+        private void ViewRenameEvent(object sender, ViewEventArgs e)
+        {
+            // The previous name is not known here, so any rename of a page layout expires it.
+            if (e.View.MainViewport.ViewportType == ViewportType.PageViewMainViewport && IsRelevantDocument(e.View.Document))
+                DocumentModified(e.View.Document);
         }
     }
 }

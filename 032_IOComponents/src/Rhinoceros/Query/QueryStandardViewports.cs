@@ -90,12 +90,12 @@ namespace IOComponents.Rhinoceros.Query
             // separately to keep the list current.
             RhinoView.Create += ViewTableEvent;
             RhinoView.Destroy += ViewTableEvent;
-            RhinoView.Rename += ViewTableEvent;
+            RhinoView.Rename += ViewRenameEvent;
         }
 
         protected override void RemoveModelHandlers()
         {
-            RhinoView.Rename -= ViewTableEvent;
+            RhinoView.Rename -= ViewRenameEvent;
             RhinoView.Destroy -= ViewTableEvent;
             RhinoView.Create -= ViewTableEvent;
 
@@ -132,6 +132,13 @@ namespace IOComponents.Rhinoceros.Query
                 }
             }
             else DocumentModified(e.View.Document);
+        }
+
+        private void ViewRenameEvent(object sender, ViewEventArgs e)
+        {
+            // The previous name is not known here, so any rename of a standard view expires it.
+            if (e.View.MainViewport.ViewportType == ViewportType.StandardModelingViewport && IsRelevantDocument(e.View.Document))
+                DocumentModified(e.View.Document);
         }
     }
 }
