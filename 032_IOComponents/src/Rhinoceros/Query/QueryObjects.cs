@@ -328,9 +328,9 @@ namespace IOComponents.Rhinoceros.Query
       ObjectTypeFilter = queryObjectTypeFilter;
 
       // Locked and hidden are included only when every supplied value is true; an empty or missing
-      // input gives false because the chain yields null.
-      IncludeLocked     = Input<Param_Boolean>(Params, _Locked_  )?.VolatileData?.AllData(true).OfType<GH_Boolean>().All(x => x.Value) == true;
-      IncludeHidden     = Input<Param_Boolean>(Params, _Hidden_  )?.VolatileData?.AllData(true).OfType<GH_Boolean>().All(x => x.Value) == true;
+      // input gives true, matching the solver default.
+      IncludeLocked     = Input<Param_Boolean>(Params, _Locked_  )?.VolatileData?.AllData(true).OfType<GH_Boolean>().All(x => x.Value) != false;
+      IncludeHidden     = Input<Param_Boolean>(Params, _Hidden_  )?.VolatileData?.AllData(true).OfType<GH_Boolean>().All(x => x.Value) != false;
       // Any true value in the selected input is enough to restrict to selected objects.
       ExcludeUnselected = Input<Param_Boolean>(Params, _Selected_)?.VolatileData?.AllData(true).OfType<GH_Boolean>().Any(x => x.Value) == true;
 
