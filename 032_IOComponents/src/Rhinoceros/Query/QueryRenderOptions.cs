@@ -80,13 +80,13 @@ namespace IOComponents.Rhinoceros.Query
     void OnRenderEnvironmentChanged(object sender, RenderContentChangedEventArgs e)
     {
       if (!IsRelevantDocument(e.Document)) return;
-      // Only changes to content whose parent is the environment used for skylighting while
-      // rendering affect the skylight output.
+      // Only changes to the environment used for skylighting while rendering, or to content
+      // whose parent is that environment, affect the skylight output.
       var environment = e.Document.RenderSettings.RenderEnvironment(RenderSettings.EnvironmentUsage.Skylighting, RenderSettings.EnvironmentPurpose.ForRendering);
       if (environment is null) return;
-      // When the changed content or its parent is null, the comparison is false and the solution
-      // is not expired.
-      if (e.Content?.Parent?.Id == environment.Id)
+      // When the changed content is null, or neither it nor its parent is the environment, the
+      // solution is not expired.
+      if (e.Content?.Id == environment.Id || e.Content?.Parent?.Id == environment.Id)
         DocumentModified(e.Document);
     }
   }
