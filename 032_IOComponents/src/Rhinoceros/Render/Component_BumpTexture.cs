@@ -176,6 +176,17 @@ namespace IOComponents.Rhinoceros.Render
 
       if (texture is ModelRenderTexture)
       {
+        if (_type == BumpTextureType.None)
+        {
+          var t = texture.AsRenderTexture().TypeId;
+          if (t == ContentUuids.CrossHatchBumpTexture) { _type = BumpTextureType.Crosshatch; }
+          else if (t == ContentUuids.GritBumpTexture) { _type = BumpTextureType.Grit; }
+          else if (t == ContentUuids.HatchBumpTexture) { _type = BumpTextureType.Hatch; }
+          else if (t == ContentUuids.LeatherBumpTexture) { _type = BumpTextureType.Leather; }
+          else if (t == ContentUuids.DotBumpTexture) { _type = BumpTextureType.Dot; }
+          else if (t == ContentUuids.SpeckleBumpTexture) { _type = BumpTextureType.Speckle; }
+        }
+
         int outIndex = 0;
         // Texture and type are output only when a texture or name was supplied; the name output is
         // always set.
