@@ -153,7 +153,7 @@ namespace IOComponents.Rhinoceros.Render
         case 2: typeId = ContentUuids.Texture2DCheckerTextureType; break;
         case 3: typeId = ContentUuids.Texture3DCheckerTextureType; break;
 
-        default: typeId = texture?.AsRenderTexture().TypeId ?? ContentUuids.Texture2DCheckerTextureType; break;
+        default: typeId = texture?.AsRenderTexture()?.TypeId ?? ContentUuids.Texture2DCheckerTextureType; break;
       }
 
       return typeId;
