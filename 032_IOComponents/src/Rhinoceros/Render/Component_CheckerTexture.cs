@@ -68,7 +68,7 @@ namespace IOComponents.Rhinoceros.Render
       {
         // The warning is skipped when Name is an empty string and no input carries any data, so an
         // untouched component stays quiet.
-        if (!valid && (string.IsNullOrEmpty(name) || Params.Input.Sum(x => x.VolatileDataCount) > 0))
+        if (!valid && (string.IsNullOrEmpty(name) && Params.Input.Sum(x => x.VolatileDataCount) > 0))
         {
           AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Assign a 'Name' to create a new texture, or use the 'Texture' input to modify an existing one.");
           return;
