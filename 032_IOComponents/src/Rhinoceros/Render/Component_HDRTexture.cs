@@ -335,12 +335,12 @@ namespace IOComponents.Rhinoceros.Render
 
       if (texture != null)
       {
-        if (!Enum.IsDefined(typeof(ProjectionType), TextToProjection((texture.Attribs as Grasshopper.Rhinoceros.Render.ModelRenderTexture.Attributes).RenderTexture.Fields?.GetField("input-projection").GetValue<string>())))
+        if (!Enum.IsDefined(typeof(ProjectionType), TextToProjection((texture.Attribs as Grasshopper.Rhinoceros.Render.ModelRenderTexture.Attributes).RenderTexture.Fields?.GetField("input-projection")?.GetValue<string>())))
         {
           AddRuntimeMessage(GH_RuntimeMessageLevel.Error, $"Input projection type is not valid");
           allInputTypes = false;
         }
-        else if (!Enum.IsDefined(typeof(ProjectionType), TextToProjection((texture.Attribs as Grasshopper.Rhinoceros.Render.ModelRenderTexture.Attributes).RenderTexture.Fields?.GetField("output-projection").GetValue<string>())))
+        else if (!Enum.IsDefined(typeof(ProjectionType), TextToProjection((texture.Attribs as Grasshopper.Rhinoceros.Render.ModelRenderTexture.Attributes).RenderTexture.Fields?.GetField("output-projection")?.GetValue<string>())))
         {
           AddRuntimeMessage(GH_RuntimeMessageLevel.Error, $"Output projection type is not valid");
           allInputTypes = false;
@@ -373,7 +373,7 @@ namespace IOComponents.Rhinoceros.Render
     {
       // Hyphens become underscores and case is ignored, so "light-probe" parses as Light_Probe.
       // Text that matches no member yields None rather than throwing.
-      if (!Enum.TryParse(text.Replace("-", "_"), true, out ProjectionType projection))
+      if (!Enum.TryParse(text?.Replace("-", "_"), true, out ProjectionType projection))
         projection = ProjectionType.None;
       return projection;
     }
