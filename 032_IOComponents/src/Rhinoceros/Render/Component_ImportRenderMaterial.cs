@@ -114,6 +114,8 @@ namespace IOComponents.Rhinoceros.Render
                     if (string.IsNullOrEmpty(texture.Name))
                     {
                         texture.Name = Path.GetFileNameWithoutExtension(filePath);
+                        try
+                        {
                         using (var image = Image.FromFile(filePath))
                             if (image != null)
                             {
@@ -128,6 +130,11 @@ namespace IOComponents.Rhinoceros.Render
                                 // Z stays 0 because an image has only width and height.
                                 texture.Fields.Set("rdk-texture-size", new Vector3d(xSize, ySize, 0.0));
                             }
+                        }
+                        catch (OutOfMemoryException)
+                        {
+                            // The image decoder cannot read this format, so the texture keeps its own size.
+                        }
                     }
 
                     material2.Name = texture.Name;
