@@ -84,6 +84,15 @@ namespace IOComponents.Rhinoceros.Render
     private static string SupportFolder => Path.Combine(ModuleOptions.RoamingSupportLocalizationFolder, "Render Content");
 
     /// <summary>
+    /// Loads the image, or returns null when the platform decoder cannot read its format.
+    /// </summary>
+    private static System.Drawing.Image TryLoadImage(string path)
+    {
+      try { return System.Drawing.Image.FromFile(path); }
+      catch (OutOfMemoryException) { return null; }
+    }
+
+    /// <summary>
     /// Stops before producing output when the input is missing, the file does not exist, or the
     /// content is not a render texture.
     /// </summary>
@@ -124,7 +133,7 @@ namespace IOComponents.Rhinoceros.Render
           texture.Name = Path.GetFileNameWithoutExtension(filePath);
 
           // guess the texture's physical size based on it's dimensions and the model's units
-          using (var bitmap = System.Drawing.Image.FromFile(filePath))
+          using (var bitmap = TryLoadImage(filePath))
           {
             if (bitmap is object)
             {
