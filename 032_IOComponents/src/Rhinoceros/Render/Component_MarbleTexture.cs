@@ -154,11 +154,11 @@ namespace IOComponents.Rhinoceros.Render
         if (super != null) attributes.RenderTexture.Fields.Set("super-sample", super.Value);
         if (swap != null)  attributes.RenderTexture.Fields.Set("swap-colors",  swap.Value);
         // Each field is written only when its input is given. Values are clamped to the range
-        // shown in the parameter description: size to at least 0.01, vein width and the "blue"
+        // shown in the parameter description: size to at least 0.01, vein width and the "blur"
         // field to 0..1, noise to 0..20.
         if (size != null)  attributes.RenderTexture.Fields.Set("size",   Rhino.RhinoMath.Clamp(size.Value,  0.01, double.MaxValue));
         if (vein != null)  attributes.RenderTexture.Fields.Set("vein-width",   Rhino.RhinoMath.Clamp(vein.Value, 0d, 1d));
-        if (blue != null)  attributes.RenderTexture.Fields.Set("blue", Rhino.RhinoMath.Clamp(blue.Value, 0d, 1d));
+        if (blue != null)  attributes.RenderTexture.Fields.Set("blur", Rhino.RhinoMath.Clamp(blue.Value, 0d, 1d));
         if (noise != null) attributes.RenderTexture.Fields.Set("noise", Rhino.RhinoMath.Clamp(noise.Value, 0d, 20d));
 
         // ------------------------------------------------------------------
@@ -187,7 +187,7 @@ namespace IOComponents.Rhinoceros.Render
         TrySetData(DA, outputs[i++].Param.Name, () => texture.GetFieldValue<double>("size"));
 
         TrySetData(DA, outputs[i++].Param.Name, () => texture.GetFieldValue<double>("vein-width"));
-        TrySetData(DA, outputs[i++].Param.Name, () => texture.GetFieldValue<double>("blue"));
+        TrySetData(DA, outputs[i++].Param.Name, () => texture.GetFieldValue<double>("blur"));
         TrySetData(DA, outputs[i++].Param.Name, () => texture.GetFieldValue<double>("noise"));
       }
     }
