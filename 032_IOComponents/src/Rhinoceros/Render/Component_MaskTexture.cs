@@ -102,9 +102,9 @@ namespace IOComponents.Rhinoceros.Render
             }
 
 
-            // Nothing is built unless a name or a mask type was given, so in that case every
-            // output stays unset.
-            if (AnyHasValue(name, type))
+            // Nothing is built unless a texture, a name or a mask type was given, so in that case
+            // every output stays unset.
+            if (texture is object || AnyHasValue(name, type))
             {
                 // Attributes
                 var att = new ModelRenderTexture.Attributes();
