@@ -335,7 +335,7 @@ namespace IOComponents.Rhinoceros.Render
         private ModelRenderSun GetSun(RenderTexture texture)
         {
             // A texture that uses the document sun has no sun of its own to report.
-            if (texture.Fields.GetField("use-document-sun").GetValue<bool>())
+            if (texture?.Fields?.GetField("use-document-sun")?.GetValue<bool>() ?? true)
             {
                 return null;
             }
