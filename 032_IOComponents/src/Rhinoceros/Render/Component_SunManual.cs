@@ -174,11 +174,11 @@ public class Component_SunManual : ZuiComponent
             param_altitude.ClearNamedValues();
             param_altitude.AddNamedValue(0.0, "Horizon");
             // 1/432 of a turn is about 0.83 degrees, 1/60 is 6, 1/30 is 12 and 1/20 is 18. These
-            // values are positive, even though twilight is usually measured below the horizon.
-            param_altitude.AddNamedValue(1.0 / 432.0, "Apparent Twilight");
-            param_altitude.AddNamedValue(1.0 / 60.0, "Civil Twilight");
-            param_altitude.AddNamedValue(1.0 / 30.0, "Nautical Twilight");
-            param_altitude.AddNamedValue(1.0 / 20.0, "Astronomical Twilight");
+            // values are negative, because twilight is measured below the horizon.
+            param_altitude.AddNamedValue(-1.0 / 432.0, "Apparent Twilight");
+            param_altitude.AddNamedValue(-1.0 / 60.0, "Civil Twilight");
+            param_altitude.AddNamedValue(-1.0 / 30.0, "Nautical Twilight");
+            param_altitude.AddNamedValue(-1.0 / 20.0, "Astronomical Twilight");
             // The reference heights are 1/36 = 10 degrees, 1/12 = 30, 1/8 = 45 and 1/6 = 60.
             param_altitude.AddNamedValue(1.0 / 36.0, "Low reference");
             param_altitude.AddNamedValue(1.0 / 12.0, "Common reference");
