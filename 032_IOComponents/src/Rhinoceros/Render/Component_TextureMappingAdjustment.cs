@@ -507,12 +507,12 @@ namespace IOComponents.Rhinoceros.Render
 
 			// The check is made on the stored field, not the input. A projection that arrived with
 			// the texture itself must also be a defined enum value, or no outputs are set.
-			if (texture != null)   { var projectionMode = (texture.Attribs as Grasshopper.Rhinoceros.Render.ModelRenderTexture.Attributes).RenderTexture?.Fields?.GetField("rdk-texture-projection-mode")?.GetValue<int>(); if (!Enum.IsDefined(typeof(TextureProjectionMode), projectionMode.Value)) { AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Projection mode is not valid"); return; } }
+			if (texture != null)   { var projectionMode = (texture.Attribs as Grasshopper.Rhinoceros.Render.ModelRenderTexture.Attributes).RenderTexture?.Fields?.GetField("rdk-texture-projection-mode")?.GetValue<int>(); if (projectionMode.HasValue && !Enum.IsDefined(typeof(TextureProjectionMode), projectionMode.Value)) { AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Projection mode is not valid"); return; } }
 			// This uses the raw input, not the clamped stored value, so 0 or a negative channel
 			// stops the solve with an error.
 			if (mappingChannel.HasValue) { if (mappingChannel <= 0) { AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Mapping channel must be greater than zero"); return; } }
 			// The same rule as for projection applies to the stored environment mapping mode.
-			if (texture != null)   { var environmentMapping = (texture.Attribs as Grasshopper.Rhinoceros.Render.ModelRenderTexture.Attributes).RenderTexture?.Fields?.GetField("rdk-texture-environment-mapping-mode")?.GetValue<int>(); if (!Enum.IsDefined(typeof(TextureEnvironmentMappingMode), environmentMapping.Value)) { AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Environment mapping mode type is not valid"); return; } }
+			if (texture != null)   { var environmentMapping = (texture.Attribs as Grasshopper.Rhinoceros.Render.ModelRenderTexture.Attributes).RenderTexture?.Fields?.GetField("rdk-texture-environment-mapping-mode")?.GetValue<int>(); if (environmentMapping.HasValue && !Enum.IsDefined(typeof(TextureEnvironmentMappingMode), environmentMapping.Value)) { AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Environment mapping mode type is not valid"); return; } }
 
 			if (texture != null)
 			{
