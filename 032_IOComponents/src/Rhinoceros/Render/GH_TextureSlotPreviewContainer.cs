@@ -123,9 +123,9 @@ namespace IOComponents.Rhinoceros.Render
                             // branch leaves alpha unscaled, so canvas alpha is ignored.
                             ColorMatrix colorMatrix = new ColorMatrix(new float[][]
                             {
-                                new float[] {1 - amount + r, 0, 0, 0, 0},
-                                new float[] {0, 1 - amount + g, 0, 0, 0},
-                                new float[] {0, 0, 1 - amount + b, 0, 0 },
+                                new float[] {1 - amount, 0, 0, 0, 0},
+                                new float[] {0, 1 - amount, 0, 0, 0},
+                                new float[] {0, 0, 1 - amount, 0, 0 },
                                 new float[] {0, 0, 0, 1, 0},
                                 new float[] {r, g, b, 0, 1 }
                             });
