@@ -311,9 +311,9 @@ namespace IOComponents.Rhinoceros.Viewports
             {
                 // Keep the frame width and set the height from the frustum aspect, so the pixel
                 // rectangle matches the new extents. Example: width 1000 with a 36 by 24 frustum
-                // (aspect 24/36) gives height 667. This only runs when SetFrustum accepts the
+                // (aspect 36/24) gives height 667. This only runs when SetFrustum accepts the
                 // values.
-                viewportInfo.ScreenPort = new System.Drawing.Rectangle(0, 0, viewportInfo.ScreenPort.Width, (int)Math.Round(viewportInfo.ScreenPort.Width * viewportInfo.FrustumAspect));
+                viewportInfo.ScreenPort = new System.Drawing.Rectangle(0, 0, viewportInfo.ScreenPort.Width, (int)Math.Round(viewportInfo.ScreenPort.Width / viewportInfo.FrustumAspect));
             }
 
             // An explicit Title takes precedence. Otherwise the incoming view's title is kept, and
