@@ -143,6 +143,29 @@ namespace Tests
     }
 
     [Fact]
+    public void LoadedAssemblyIsFoundByItsDottedName()
+    {
+      Assert.True(AssemblyPathResolver.TryGetGetLoadedAssembly("Rhino.Runtime.Code", out string path));
+      Assert.Equal("Rhino.Runtime.Code.dll", Path.GetFileName(path));
+    }
+
+    [Fact]
+    public void Net48LineTargetsTheNetFramework()
+    {
+      var code = RhinoCode.CreateCode("// #! csharp\n// net48\nint x = 1;\n");
+
+      Assert.Equal(TargetFramework.Kinds.NETFramework, BuildOptions.GetTargetFramework(code).Kind);
+    }
+
+    [Fact]
+    public void RetargetedOptionsDropTheOldFrameworkGuard()
+    {
+      var options = new BuildOptions(TargetFramework.NETCore(8, 0), new BuildOptions(TargetFramework.LatestNETFramework));
+
+      Assert.DoesNotContain(options.CompileGuards, g => g.Identifier == "NETFRAMEWORK");
+    }
+
+    [Fact]
     public void Python3ScriptRunsWithInputsAndOutputs()
     {
       var code = RhinoCode.CreateCode("#! python 3\nimport math\nc = math.gcd(a, b)\nd = c > 5\n");
@@ -202,6 +225,16 @@ namespace Tests
       Assert.NotSame(watch, changed);
       Assert.True(changed.IsModified);
       Assert.Equal(3, changed.Expand().Count(r => r.Expression.ExpressionString.StartsWith("[")));
+    }
+
+    [Fact]
+    public void WatchedVariableIsReadAsItsBaseType()
+    {
+      var variable = new ExecVariable("xs", new System.Collections.Generic.List<int> { 1 });
+
+      Assert.True(variable.TryGetValue(out System.Collections.IEnumerable items));
+      Assert.Single(items);
+      Assert.False(variable.TryGetValue(out string _));
     }
 
     [Fact]
