@@ -78,6 +78,46 @@ namespace Tests
     }
 
     [Fact]
+    public void AppliedParamsOfAnotherTypeRebuildTheScript()
+    {
+      var code = RhinoCode.CreateCode("// #! csharp\nc = a + a;\n");
+      RunContext Apply(object a)
+      {
+        var context = new RunContext("test") { AutoApplyParams = true };
+        context.Inputs.Set("a", a);
+        context.Outputs.Set("c", null);
+        code.Run(context);
+        return context;
+      }
+
+      Assert.Equal(42, Apply(21).Outputs.Get("c"));
+      Assert.Equal("abab", Apply("ab").Outputs.Get("c"));
+    }
+
+    [Fact]
+    public void CloneParamsBelongToTheClone()
+    {
+      var clone = RhinoCode.CreateCode("// #! csharp\nc = 1;\n").Clone();
+      var signature = clone.Signature;
+
+      clone.Inputs.Add("a");
+
+      Assert.NotEqual(signature, clone.Signature);
+    }
+
+    [Fact]
+    public void RemovingAnAbsentItemChangesNothing()
+    {
+      var items = new ConcurrentCollection<int>(new[] { 1 });
+      int changes = 0;
+      items.CollectionChanged += (sender, args) => changes++;
+
+      Assert.False(items.Remove(2));
+      Assert.True(items.Remove(1));
+      Assert.Equal(1, changes);
+    }
+
+    [Fact]
     public void VisualBasicScriptRunsWithInputsAndOutputs()
     {
       var code = RhinoCode.CreateCode("#! visualbasic\nImports System.Text\nDim sb As New StringBuilder()\nsb.Append(a * b)\nc = sb.ToString()\n");

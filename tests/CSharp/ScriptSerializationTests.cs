@@ -38,6 +38,16 @@ namespace Tests
     }
 
     [Fact]
+    public void StorageSiteThemeRoundTripsThroughJson()
+    {
+      var theme = new Rhino.Runtime.Code.Storage.StorageSiteTheme { Appearance = Rhino.Runtime.Code.Display.Appearance.Dark };
+
+      var read = JsonStream.Read<Rhino.Runtime.Code.Storage.StorageSiteTheme>(JsonStream.Write(theme));
+
+      Assert.Equal(Rhino.Runtime.Code.Display.Appearance.Dark, read.Appearance);
+    }
+
+    [Fact]
     public void ScriptLibraryRoundTripsThroughJsonAndListsItsScripts()
     {
       var dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "rhinocode-library-" + Guid.NewGuid().ToString("N"))).FullName;
