@@ -198,6 +198,22 @@ namespace Tests
     }
 
     [Fact]
+    public void QueryOfSelectedObjectsTakesAnObjectSelectedNotPersistently()
+    {
+      var doc = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = doc;
+      doc.Objects.AddCurve(new LineCurve(new Point3d(0, 0, 0), new Point3d(1, 0, 0)), new Rhino.DocObjects.ObjectAttributes { Name = "A" });
+      var b = doc.Objects.AddCurve(new LineCurve(new Point3d(0, 0, 0), new Point3d(2, 0, 0)), new Rhino.DocObjects.ObjectAttributes { Name = "B" });
+      Assert.True(doc.Objects.Select(b, true, true, false, false, false, false));
+      // Query Model Objects, whose Selected input keeps only the selected objects.
+      var query = Place("{3ED98048-ED09-41EF-B378-74C60C8D3E9A}");
+      Set(query, Input(query, "Selected"), true);
+      query.OnPingDocument().NewSolution(false);
+      var objects = query.Params.Output[query.Params.IndexOfOutputParam("Objects")].VolatileData;
+      Assert.Equal(new[] { "B" }, objects.AllData(true).Cast<Grasshopper.Rhinoceros.Model.ModelObject>().Select(x => x.Name.ToString()));
+    }
+
+    [Fact]
     public void QueriedTextDotsAndHatchesKeepTheirGeometryInTheModelObject()
     {
       var doc = new Rhino.RhinoDoc();

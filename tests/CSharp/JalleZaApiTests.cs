@@ -57,5 +57,25 @@ namespace Tests
         client.Dispose();
       }
     }
+
+    [Fact]
+    public void ClientStaysDisconnectedAfterDisconnect()
+    {
+      using (var server = new UpdatesServer("token-1"))
+      {
+        server.Start();
+        var client = new RealTimeClient(server.EndPoint, "token-1", new Version(2, 5)) { RandomDelayMin = 10, RandomDelayMax = 20 };
+        client.Connect();
+        Assert.True(server.WaitForConnections(1, 5000));
+
+        client.Disconnect();
+        // Well past the reconnect delay.
+        System.Threading.Thread.Sleep(1000);
+        Assert.Equal(RealTimeClient.ConnectionStatus.Disconnected, client.Status);
+        Assert.Empty(server.ConnectionIds);
+
+        client.Dispose();
+      }
+    }
   }
 }

@@ -17,6 +17,22 @@ namespace Tests
   {
     static ScriptSerializationTests() => ScriptRuntime.Start();
 
+    class Stamp : Rhino.Runtime.Code.Serialization.ISerializable
+    {
+      public DateTime When;
+      public void Read(Rhino.Runtime.Code.Serialization.IReader reader) => When = reader.ReadDateTime("when");
+      public void Write(Rhino.Runtime.Code.Serialization.IWriter writer) => writer.WriteDateTime("when", When);
+    }
+
+    [Fact]
+    public void DateKeepsItsMillisecondsAndKindThroughJson()
+    {
+      var when = new DateTime(2024, 5, 6, 7, 8, 9, 123, DateTimeKind.Utc);
+      var read = JsonStream.Read<Stamp>(JsonStream.Write(new Stamp { When = when }));
+      Assert.Equal(when, read.When);
+      Assert.Equal(DateTimeKind.Utc, read.When.Kind);
+    }
+
     [Fact]
     public void CodeRoundTripsThroughJsonAndRuns()
     {
