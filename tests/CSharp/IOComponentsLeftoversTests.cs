@@ -43,7 +43,7 @@ namespace Tests
       Assert.Equal("", Problems(c));
       Assert.IsType<Grasshopper.Rhinoceros.Annotations.AnnotationUnitsSettings>(c.Params.Output[0].VolatileData.AllData(true).Single());
       Assert.Equal(0, (int)Output(c, "Linear Resolution"));
-      Assert.Equal(0.7, (double)Output(c, "Fraction Height Scale"), 9);
+      Assert.Equal(70.0, (double)Output(c, "Fraction Height Scale"), 9);
       Assert.Equal("L=", Output(c, "Prefix").ToString());
 
       Set(c, Input(c, "Length Units Format"), 42);

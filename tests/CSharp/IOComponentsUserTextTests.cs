@@ -99,6 +99,21 @@ namespace Tests
     }
 
     [Fact]
+    public void AreaFieldTakesAnExtrusion()
+    {
+      var c = Place(TextFieldExpression);
+      PickSolver(c, "Object", "Area");
+      var doc = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = doc;
+      var id = doc.Objects.AddExtrusion(Extrusion.Create(new Circle(2).ToNurbsCurve(), 3, true));
+      var query = Place(QueryModelObjects, c.OnPingDocument());
+      c.Params.Input[0].AddSource(query.Params.Output[query.Params.IndexOfOutputParam("Objects")]);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      Assert.Equal($"%<Area(\"{id}\")>%", Values(c, 0).Single());
+    }
+
+    [Fact]
     public void OrderContentSortsByAKeyAndReportsAnUnknownOne()
     {
       var layers = new[] { "Walls", "Doors", "Roof" }.Select(p => new ModelLayer(new ModelLayer.Attributes { Path = p })).ToArray();
