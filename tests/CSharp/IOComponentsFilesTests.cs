@@ -327,5 +327,23 @@ namespace Tests
       Assert.Contains("Valid gradient type range is [0, 4].", Messages(gradient, GH_RuntimeMessageLevel.Warning));
       Assert.Contains("Valid repeat range is [1.0, ∞).", Messages(gradient, GH_RuntimeMessageLevel.Warning));
     }
+
+    [Fact]
+    public void DisplayGradientTypeAloneSetsOrClearsTheWrapping()
+    {
+      var wrapped = PlaceAll("{298e0adf-625a-4207-9d0f-c22212480c4c}");
+      Set(wrapped, Input(wrapped, "Type"), 4);
+      Set(wrapped, Input(wrapped, "Repeat"), 3.0);
+      var reflected = PlaceAll("{298e0adf-625a-4207-9d0f-c22212480c4c}", wrapped.OnPingDocument());
+      Wire(reflected, "Gradient", wrapped);
+      Set(reflected, Input(reflected, "Type"), 1);
+      var fresh = PlaceAll("{298e0adf-625a-4207-9d0f-c22212480c4c}", wrapped.OnPingDocument());
+      Set(fresh, Input(fresh, "Type"), 2);
+      wrapped.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(reflected) + Problems(fresh));
+      Assert.Equal(1, System.Convert.ToInt32(Values(reflected, Output(reflected, "Type")).Single()));
+      Assert.Equal(3.0, System.Convert.ToDouble(Values(reflected, Output(reflected, "Repeat")).Single()));
+      Assert.Equal(2, System.Convert.ToInt32(Values(fresh, Output(fresh, "Type")).Single()));
+    }
   }
 }

@@ -31,6 +31,8 @@ namespace Tests
     const string ExtractSections = "{c7126fa6-0285-4258-b61d-b0c0174cfeaf}";
     const string ContentDetails = "{ed9fbfde-1a0d-4469-a03f-feb54ac3e5cf}";
     const string DataOutput = "{DCD23728-8E0E-4241-94B3-7CC3985031DD}";
+    const string BlockDefinition = "{eacece94-a2fa-4c51-9461-2baa582bc403}";
+    const string BlockInstance = "{6354d626-df14-488d-885d-ed51b2efe97f}";
 
     [Fact]
     public void AnnotationUnitsMergeOverridesAndRejectAnUnknownFormat()
@@ -126,6 +128,25 @@ namespace Tests
       Set(c, Input(c, "Clip Filter"), 7);
       c.OnPingDocument().NewSolution(false);
       Assert.Contains("'7' is not a valid clipping filter value", Messages(c, GH_RuntimeMessageLevel.Error));
+    }
+
+    [Fact]
+    public void ObjectsClippedKeepsTheStoredObjectsWhenOnlyLayersAreGiven()
+    {
+      var doc = new Rhino.RhinoDoc();
+      Rhino.RhinoDoc.ActiveDoc = doc;
+      var id = doc.Objects.AddPoint(new Point3d(1, 2, 3));
+      doc.Layers.Add("Furniture", System.Drawing.Color.Black);
+      var first = PlaceAll(ObjectsClipped);
+      Set(first, Input(first, "Clip Filter"), 1);
+      Set(first, Input(first, "Objects"), Grasshopper.Rhinoceros.ModelContent.FromId(doc, id));
+      var second = PlaceAll(ObjectsClipped, first.OnPingDocument());
+      Wire(second, "Clipping Plane", first);
+      Set(second, Input(second, "Layers"), new Grasshopper.Rhinoceros.Model.ModelLayer(doc.Layers.FindName("Furniture").Id));
+      first.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(second));
+      Assert.Equal(id, ((Grasshopper.Rhinoceros.Model.ModelObject)second.Params.Output[second.Params.IndexOfOutputParam("Objects")].VolatileData.AllData(true).Single()).Id);
+      Assert.Equal("Furniture", ((Grasshopper.Rhinoceros.ModelContent)second.Params.Output[second.Params.IndexOfOutputParam("Layers")].VolatileData.AllData(true).Single()).Path.ToString());
     }
 
     [Fact]
@@ -250,6 +271,32 @@ namespace Tests
       Set(c, Input(c, "Clipping Plane"), new GH_Point(new Point3d(0, 0, 1)));
       c.OnPingDocument().NewSolution(false);
       Assert.Contains("Invalid clipping plane", Messages(c, GH_RuntimeMessageLevel.Error));
+    }
+
+    [Fact]
+    public void ExtractSectionsPlacesTheCutOfANestedBlockOnce()
+    {
+      // A box in a block moved 10 along X, that instance in a block moved 20 along Y.
+      var inner = PlaceAll(BlockDefinition);
+      Set(inner, Input(inner, "Objects"), new GH_Mesh(Mesh.CreateFromBox(new Box(Plane.WorldXY, new Interval(0, 4), new Interval(0, 2), new Interval(0, 3)), 2, 2, 2)));
+      Set(inner, Input(inner, "Name"), "Inner");
+      var a = PlaceAll(BlockInstance, inner.OnPingDocument());
+      Wire(a, "Block Definition", inner);
+      Set(a, Input(a, "Transform"), new GH_Transform(Transform.Translation(10, 0, 0)));
+      var outer = PlaceAll(BlockDefinition, inner.OnPingDocument());
+      Wire(outer, "Objects", a);
+      Set(outer, Input(outer, "Name"), "Outer");
+      var b = PlaceAll(BlockInstance, inner.OnPingDocument());
+      Wire(b, "Block Definition", outer);
+      Set(b, Input(b, "Transform"), new GH_Transform(Transform.Translation(0, 20, 0)));
+      var c = PlaceAll(ExtractSections, inner.OnPingDocument());
+      Set(c, Input(c, "Clipping Plane"), new GH_ClippingPlane(new ClippingPlaneSurface(new Plane(new Point3d(0, 0, 1), Vector3d.ZAxis))));
+      Wire(c, "Objects", b);
+      inner.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(a) + Problems(b) + Problems(c));
+      var section = (Grasshopper.Rhinoceros.Model.ModelObject)Values(c, 0).Single();
+      var geometry = (IGH_Goo)typeof(Grasshopper.Rhinoceros.Model.ModelObject).GetProperty("Geometry", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(section);
+      Assert.Equal(new Point3d(10, 20, 1), ((Curve)geometry.ScriptVariable()).GetBoundingBox(true).Min);
     }
 
     [Fact]

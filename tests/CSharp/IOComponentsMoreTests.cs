@@ -19,6 +19,7 @@ namespace Tests
     const string QueryRenderMaterials = "{B4804676-05F8-4EDD-80AC-7C7227066A6B}";
     const string AngularDimensionFromPoints = "{20a1c36b-4ee3-449f-a910-ef50b4adddf7}";
     const string RadialDimension = "{eba95904-9ef5-40f8-8590-079055192299}";
+    const string AlignedDimension = "{76c87974-75f6-40b1-a6f6-3ced07a6c903}";
     const string ImportHatchPattern = "{E8220404-E41F-4845-B733-DB281B49E73B}";
     const string ExportHatchPattern = "{C20ABB6A-C8DA-48AE-9ED8-285BC09E00FF}";
     const string ObjectSectionStyle = "{9c4d1a75-66d1-412b-b230-e5cfd84d1f6e}";
@@ -102,6 +103,41 @@ namespace Tests
       var radial = (Rhino.Geometry.RadialDimension)Values(r, 0).Single();
       Assert.Equal(3.0, radial.NumericValue, 6);
       Assert.Equal(2.0, radial.Plane.Origin.X, 6);
+    }
+
+    [Fact]
+    public void AnnotationsAlignedDimensionKeepsItsPlaneWhenOnlyItsTextIsSet()
+    {
+      // A dimension standing in a vertical plane.
+      var a = PlaceAll(AlignedDimension);
+      Set(a, Input(a, "Plane"), new Plane(Point3d.Origin, Vector3d.XAxis, Vector3d.ZAxis));
+      Set(a, Input(a, "Point A"), new Point3d(0, 0, 0));
+      Set(a, Input(a, "Point B"), new Point3d(5, 0, 0));
+      Set(a, Input(a, "Offset"), 2.0);
+      var text = PlaceAll(AlignedDimension, a.OnPingDocument());
+      Wire(text, "Aligned Dimension", a);
+      Set(text, Input(text, "Text Override"), "Wall");
+      a.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Messages(text, GH_RuntimeMessageLevel.Error) + Messages(text, GH_RuntimeMessageLevel.Warning));
+      Assert.Equal(-Vector3d.YAxis, ((Plane)Output(text, "Plane")).ZAxis);
+    }
+
+    [Fact]
+    public void AnnotationsRadiusDimensionBecomesADiameterDimensionWithItsText()
+    {
+      var r = PlaceAll(RadialDimension);
+      Set(r, Input(r, "Curve"), new GH_Curve(new ArcCurve(new Circle(new Point3d(2, 0, 0), 3.0))));
+      Set(r, Input(r, "Curve Point"), new Point3d(2, 3, 0));
+      Set(r, Input(r, "Text Override"), "Hole <>");
+      var d = PlaceAll(RadialDimension, r.OnPingDocument());
+      Wire(d, "Radial Dimension", r);
+      Set(d, Input(d, "Dimension Type"), (int)AnnotationType.Diameter);
+      r.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Messages(d, GH_RuntimeMessageLevel.Error) + Messages(d, GH_RuntimeMessageLevel.Warning));
+      var diameter = (Rhino.Geometry.RadialDimension)Values(d, 0).Single();
+      Assert.True(diameter.IsDiameterDimension);
+      Assert.Equal(6.0, diameter.NumericValue, 6);
+      Assert.Equal("Hole <>", diameter.PlainText);
     }
 
     [Fact]
