@@ -203,6 +203,25 @@ namespace Tests
     }
 
     [Fact]
+    public void ATextureFileWithoutANameIsImportedNamedAfterItsFile()
+    {
+      var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "tiles-" + System.Guid.NewGuid().ToString("N") + ".rtex");
+      Assert.True(Rhino.Render.RenderContentType.NewContentFromTypeId(Rhino.Render.ContentUuids.Texture2DCheckerTextureType).SaveToFile(file, Rhino.Render.RenderContent.EmbedFilesChoice.NeverEmbed));
+      try
+      {
+        // The file is no image, so the texture keeps its own size.
+        var name = System.IO.Path.GetFileNameWithoutExtension(file);
+        var texture = Solve(ImportTexture, file);
+        Assert.Equal("", Problems(texture));
+        Assert.Equal(name, ((Grasshopper.Rhinoceros.Render.ModelRenderTexture)texture.Params.Output[0].VolatileData.AllData(true).Single()).Name.ToString());
+        var material = Solve(ImportMaterial, file);
+        Assert.Equal("", Problems(material));
+        Assert.Equal(name, ((Grasshopper.Rhinoceros.Render.ModelRenderMaterial)material.Params.Output[0].VolatileData.AllData(true).Single()).Name.ToString());
+      }
+      finally { System.IO.File.Delete(file); }
+    }
+
+    [Fact]
     public void InvertTextureInvertsTheColoursOfItsBaseTexture()
     {
       var texture = PlaceAll(SingleColourTexture);
@@ -262,6 +281,18 @@ namespace Tests
       Assert.Equal(7.0, info.CameraLocation.Y, 9);
       Assert.True(info.FrustumWidth >= 4.0 - 1e-9 && info.FrustumHeight >= 2.0 - 1e-9);
       Assert.Equal("Plan", zoomed.Title);
+    }
+
+    [Fact]
+    public void ViewExtentsGiveTheFrameTheirAspect()
+    {
+      var view = PlaceAll(ModelView);
+      Set(view, Input(view, "X Extents"), new Interval(-18, 18));
+      Set(view, Input(view, "Y Extents"), new Interval(-12, 12));
+      view.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(view));
+      var port = ((Grasshopper.Rhinoceros.Display.ModelView)view.Params.Output[0].VolatileData.AllData(true).Single()).ToViewportInfo().ScreenPort;
+      Assert.Equal(System.Math.Round(port.Width / 1.5), port.Height);
     }
 
     [Fact]

@@ -31,6 +31,9 @@ namespace Tests
     const string ModelBlockInstance = "{6354d626-df14-488d-885d-ed51b2efe97f}";
     const string QueryModelBlockDefinitions = "{960a32ab-3e64-4075-855d-df701ee924e7}";
     const string ExplodeObject = "{f0574152-cab4-49e4-8b48-f02326970625}";
+    const string TextureMappingAdjustment = "{EA944EAC-3F50-46A5-BBD3-F0D158D644D5}";
+    const string HDRTexture = "{0973c859-a1f5-4d09-8895-052d57458bb6}";
+    const string MaskTexture = "{ea823004-27f3-4733-9143-64e5a7633dc7}";
 
     static PointCloud Cloud(params Point3d[] points) => new PointCloud(points);
 
@@ -178,6 +181,21 @@ namespace Tests
       c.OnPingDocument().NewSolution(false);
       var passed = (Grasshopper.Rhinoceros.Render.ModelTextureSlot)Values(next, next.Params.IndexOfOutputParam("Colour 1")).Single();
       Assert.Equal(System.Drawing.Color.Red.ToArgb(), passed.Color.Value.AsSystemColor().ToArgb());
+    }
+
+    [Fact]
+    public void RenderComponentsTakeATextureAloneThatHasNoMappingOrProjectionFields()
+    {
+      // The mapping adjustment and the HDR texture pass it through; the mask texture masks it.
+      var checker = (Rhino.Render.RenderTexture)Rhino.Render.RenderContentType.NewContentFromTypeId(Rhino.Render.ContentUuids.Texture2DCheckerTextureType);
+      foreach (var id in new[] { TextureMappingAdjustment, HDRTexture, MaskTexture })
+      {
+        var c = PlaceAll(id);
+        Set(c, 0, new Grasshopper.Rhinoceros.Render.ModelRenderTexture(checker));
+        c.OnPingDocument().NewSolution(false);
+        Assert.Equal("", Problems(c));
+        Assert.Single(Values(c, 0));
+      }
     }
 
     [Fact]
