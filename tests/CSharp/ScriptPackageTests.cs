@@ -210,5 +210,12 @@ namespace Tests
       Assert.StartsWith("Package nosuchpackage==1.0", error.Message);
       Assert.Contains("could not be fetched from the package index", error.Message);
     }
+
+    [Fact]
+    public void AnyPrereleaseSpecMatchesAPrereleaseAndSpecsKeepTheirLabel()
+    {
+      Assert.True(new PackageSpec("Greeting==1.2.3-*").Matches(new PackageSpec("Greeting==1.2.3-beta")));
+      Assert.Equal("1.2.*-rc", new PackageVersionSpec("1.2-rc").ToString());
+    }
   }
 }

@@ -100,5 +100,16 @@ namespace Tests
       Assert.Equal("AddPoint", command.CommandName);
       Assert.Equal(Path.Combine(dir, "AddPoint.cs"), command.Uri.LocalPath);
     }
+
+    [Fact]
+    public void PackageBuildKeepsItsGeneratedTitleAndSlugThroughJson()
+    {
+      var build = new Rhino.Runtime.Code.Projects.ProjectPackageBuild("Rhino3D", new Rhino.Runtime.Code.Platform.HostVersionSpec(8));
+
+      var read = JsonStream.Read<Rhino.Runtime.Code.Projects.ProjectPackageBuild>(JsonStream.Write(build));
+
+      Assert.Equal(build.Title, read.Title);
+      Assert.Equal(build, read);
+    }
   }
 }
