@@ -104,12 +104,7 @@ namespace TheSwarm
       }
       catch (Exception ex)
       {
-        Bitmap icon = new Bitmap(pnlIcon.Width, pnlIcon.Height, PixelFormat.Format24bppRgb);
-        System.Drawing.Graphics graph = System.Drawing.Graphics.FromImage(icon);
-        graph.Clear(pnlIcon.BackColor);
-        graph.DrawString(ex.Message, pnlIcon.Font, System.Drawing.Brushes.DarkRed, pnlIcon.ClientRectangle);
-        graph.Dispose();
-        pnlIcon.BackgroundImage = icon;
+        ShowLoadError(ex);
       }
     }
 
@@ -148,16 +143,21 @@ namespace TheSwarm
         }
         catch (Exception ex)
         {
-          // A failed load draws the exception text in dark red onto a panel-sized bitmap as
-          // feedback. m_icon, the path and the event are left untouched.
-          Bitmap icon = new Bitmap(pnlIcon.Width, pnlIcon.Height, PixelFormat.Format24bppRgb);
-          System.Drawing.Graphics graph = System.Drawing.Graphics.FromImage(icon);
-          graph.Clear(pnlIcon.BackColor);
-          graph.DrawString(ex.Message, pnlIcon.Font, System.Drawing.Brushes.DarkRed, pnlIcon.ClientRectangle);
-          graph.Dispose();
-          pnlIcon.BackgroundImage = icon;
+          ShowLoadError(ex);
         }
       }
+    }
+
+    private void ShowLoadError(Exception ex)
+    {
+      // A failed load draws the exception text in dark red onto a panel-sized bitmap as
+      // feedback. m_icon, the path and the event are left untouched.
+      Bitmap icon = new Bitmap(pnlIcon.Width, pnlIcon.Height, PixelFormat.Format24bppRgb);
+      System.Drawing.Graphics graph = System.Drawing.Graphics.FromImage(icon);
+      graph.Clear(pnlIcon.BackColor);
+      graph.DrawString(ex.Message, pnlIcon.Font, System.Drawing.Brushes.DarkRed, pnlIcon.ClientRectangle);
+      graph.Dispose();
+      pnlIcon.BackgroundImage = icon;
     }
 
     private void AttemptLoadImageFile(string file)

@@ -251,7 +251,6 @@ namespace Rhino.Runtime.Code
         return name;
       }
       else if (type.IsGenericType
-        || type.IsGenericParameter
         || type.IsGenericTypeDefinition
         || type.IsConstructedGenericType)
       {

@@ -298,14 +298,8 @@ namespace Rhino.Runtime.Code.Storage.Local
       // A watcher that was active before reading is rebuilt for the read Base; otherwise the
       // watcher is created when events are enabled.
       if (_watcher == null) return;
-      _watcher.Changed -= OnContainerChanged;
-      _watcher.DisableWatcher();
-      _watcher = new DirectoryWatcher(Base);
-      _watcher.Changed += OnContainerChanged;
-      _watcher.EventsFilter = LibraryEventFilter.Contents == EventsFilter 
-        ? StorageEventFilter.Contents 
-        : StorageEventFilter.All;
-      _watcher.EnableWatcher();
+      OnEventsDisabled();
+      OnEventsEnabled();
     }
   }
 }

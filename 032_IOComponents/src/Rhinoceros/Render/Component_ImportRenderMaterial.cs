@@ -114,9 +114,7 @@ namespace IOComponents.Rhinoceros.Render
                     if (string.IsNullOrEmpty(texture.Name))
                     {
                         texture.Name = Path.GetFileNameWithoutExtension(filePath);
-                        try
-                        {
-                        using (var image = Image.FromFile(filePath))
+                        using (var image = Component_ImportTexture.TryLoadImage(filePath))
                             if (image != null)
                             {
                                 texture.Fields.Set("rdk-texture-projection-mode", (int)TextureProjectionMode.WcsBox);
@@ -130,11 +128,6 @@ namespace IOComponents.Rhinoceros.Render
                                 // Z stays 0 because an image has only width and height.
                                 texture.Fields.Set("rdk-texture-size", new Vector3d(xSize, ySize, 0.0));
                             }
-                        }
-                        catch (OutOfMemoryException)
-                        {
-                            // The image decoder cannot read this format, so the texture keeps its own size.
-                        }
                     }
 
                     material2.Name = texture.Name;

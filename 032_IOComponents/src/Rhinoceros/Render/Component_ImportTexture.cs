@@ -86,7 +86,7 @@ namespace IOComponents.Rhinoceros.Render
     /// <summary>
     /// Loads the image, or returns null when the platform decoder cannot read its format.
     /// </summary>
-    private static System.Drawing.Image TryLoadImage(string path)
+    internal static System.Drawing.Image TryLoadImage(string path)
     {
       try { return System.Drawing.Image.FromFile(path); }
       catch (OutOfMemoryException) { return null; }
