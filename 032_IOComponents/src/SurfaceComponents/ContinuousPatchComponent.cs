@@ -308,6 +308,7 @@ namespace IOComponents.SurfaceComponents
           case GH_Mesh m: foreach (var p in m.Value.Vertices.ToPoint3dArray()) points.Add(new Brep.PointConstraint(p)); break;
           case GH_Curve c: curves.Add(new Brep.CurveConstraint(c.Value)); break;
           case GH_GeometryGroup c: AddConstraints(c.Objects, points, curves); break; // retract from group
+          case null: break;
           default: AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, constraint.TypeName + " is not a valid as a patch constraint."); break;
         }
       }
