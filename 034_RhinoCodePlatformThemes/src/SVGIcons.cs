@@ -54,8 +54,8 @@ static class SVGIcons
   [StructLayout(LayoutKind.Sequential, Size = 8, Pack = 4)]
   internal struct resvg_size
   {
-    public double _width;
-    public double _height;
+    public float _width;
+    public float _height;
   }
 
   // resvg_size resvg_get_image_size(const resvg_render_tree *tree);
