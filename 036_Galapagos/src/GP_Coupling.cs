@@ -294,7 +294,7 @@ namespace Galapagos.Solvers
                 return CreateCouples_Isotropic(population, inbreeding, amount);
 
             // calculate the inclusion amount - either the target size or the size of the smallest set
-            int incl = Convert.ToInt32(population.Count * this.InclusionFactor);
+            int incl = Convert.ToInt32(population.Count * (100 - this.InclusionFactor) * 0.01);
             // At least two genomes stay after trimming so FindMate still has a candidate to pair.
             incl = Math.Min(incl, population.Count-2);
             incl = Math.Max(incl, 0);
