@@ -83,7 +83,9 @@ namespace GH_Util.MetaBall
 
         public override int GetHashCode()
         {
-            return X.GetHashCode() ^ Y.GetHashCode();
+            // Equality allows a tolerance and is not transitive, so no hash derived from the
+            // coordinates can agree with it for every pair; all vertices share one hash code.
+            return 0;
         }
 
         public override bool Equals(object obj)
