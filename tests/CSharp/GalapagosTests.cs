@@ -111,6 +111,23 @@ namespace Tests
     }
 
     [Fact]
+    public void ExclusiveCouplingPairsTheIncludedShareOfTheFittest()
+    {
+      // Eight genomes of fitness 0 to 7; an inclusion of 50 percent leaves the four fittest.
+      var population = new GP_Population(new GP_Species());
+      for (int i = 0; i < 8; i++) population.Add(new GP_Genome(new GP_Gene(i * 100, 0, 1000)));
+      population.ComputeFitness(g => g.Fitness = g[0].Value, null, GP_SolverSettings.Default);
+      var parents = new HashSet<Guid>();
+      foreach (var couple in new GP_Coupling(GP_CouplingAlgorithm.exclusive, 2, 50).CreateCouples(population, 0, 60))
+      {
+        parents.Add(couple.Mother);
+        parents.Add(couple.Father);
+      }
+      Assert.Equal(4, parents.Count);
+      Assert.All(parents, id => Assert.True(population[population.IndexOf(id)].Fitness >= 400));
+    }
+
+    [Fact]
     public void GenomeListKeepsOnlyTheFittest()
     {
       var list = new GP_GenomeList { MaxCount = 2 };

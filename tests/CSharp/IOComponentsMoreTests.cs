@@ -25,6 +25,7 @@ namespace Tests
     const string ObjectSectionStyle = "{9c4d1a75-66d1-412b-b230-e5cfd84d1f6e}";
     const string ModelHatchLine = "{3ed4d673-02f6-48f7-aa81-69587f83e201}";
     const string Hatch = "{3BBD57F0-D6D7-4863-AB2B-D094015B286C}";
+    const string ContinuousPatch = "{078E89E9-61EC-4812-BD9A-9B552CF22349}";
 
     static object Output(IGH_Component c, string name) => Values(c, c.Params.IndexOfOutputParam(name)).Single();
     static string InputErrors(IGH_Component c, string name) => Messages(c.Params.Input[Input(c, name)], GH_RuntimeMessageLevel.Error);
@@ -221,6 +222,23 @@ namespace Tests
       c.OnPingDocument().NewSolution(false);
       Assert.Contains("'7' is not a valid drafting section style source value", Messages(c, GH_RuntimeMessageLevel.Error));
       Assert.Empty(Values(c, 0));
+    }
+
+    [Fact]
+    public void ContinuousPatchPassesOverAnEmptyConstraint()
+    {
+      var c = Place(ContinuousPatch);
+      var corners = new[] { new Point3d(0, 0, 0), new Point3d(10, 0, 0), new Point3d(10, 10, 0), new Point3d(0, 10, 0) };
+      Set(c, Input(c, "Edges"), Enumerable.Range(0, 4).Select(i => (object)new LineCurve(corners[i], corners[(i + 1) % 4])).ToArray());
+      // An upstream item that failed reaches the constraints as an empty item.
+      var source = new Grasshopper.Kernel.Parameters.Param_Geometry();
+      source.PersistentData.Append(new GH_Point(new Point3d(5, 5, 0)));
+      source.PersistentData.Append(null);
+      c.OnPingDocument().AddObject(source, false);
+      c.Params.Input[Input(c, "Constraints")].AddSource(source);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      Assert.IsAssignableFrom<Brep>(Output(c, "Patch"));
     }
 
     [Fact]
