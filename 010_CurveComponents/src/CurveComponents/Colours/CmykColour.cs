@@ -13,7 +13,7 @@ namespace CurveComponents.Colours
     private readonly double _k;
 
     public CmykColour(Color color)
-      : base(color.A * (1.0 / 255.0))
+      : base(color.A * ByteFactor)
     {
       double c, m, y, k;
       // The GDI colour is converted through RGB factors, which means 255 maps to 1.0.

@@ -16,7 +16,7 @@ namespace CurveComponents.Colours
     /// <summary>
     /// Alpha goes to the base before the body runs, so it does not depend on the HSV conversion.
     /// </summary>
-    public HsvColour(Color color) : base(color.A * (1.0 / 255.0))
+    public HsvColour(Color color) : base(color.A * ByteFactor)
     {
       double h, s, v;
       RgbToHsv(color.R * ByteFactor, color.G * ByteFactor, color.B * ByteFactor, out h, out s, out v);

@@ -17,7 +17,7 @@ namespace CurveComponents.Colours
     /// <summary>
     /// The GDI colour goes RGB, then XYZ, then Lab; there is no direct RGB to Lab path.
     /// </summary>
-    public LabColour(Color color) : base(color.A * (1.0 / 255.0))
+    public LabColour(Color color) : base(color.A * ByteFactor)
     {
       double x, y, z;
       RgbToXyz(color.R * ByteFactor, color.G * ByteFactor, color.B * ByteFactor, out x, out y, out z);

@@ -17,7 +17,7 @@ namespace CurveComponents.Colours
     /// <summary>
     /// Lightness is copied straight from the Lab value, so L means the same in both spaces.
     /// </summary>
-    public LchColour(Color color) : base(color.A * (1.0 / 255.0))
+    public LchColour(Color color) : base(color.A * ByteFactor)
     {
       var lab = new LabColour(color);
       double c, h;

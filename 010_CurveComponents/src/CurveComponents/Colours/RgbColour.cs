@@ -18,8 +18,8 @@ namespace CurveComponents.Colours
     /// <summary>
     /// Byte channels are scaled to 0..1, so 255 becomes 1.0 and 128 becomes about 0.502.
     /// </summary>
-    public RgbColour(int red, int green, int blue, int alpha) : this(red * (1.0 / 255.0), green * (1.0 / 255.0),
-      blue * (1.0 / 255.0), alpha * (1.0 / 255.0)){}
+    public RgbColour(int red, int green, int blue, int alpha) : this(red * ByteFactor, green * ByteFactor,
+      blue * ByteFactor, alpha * ByteFactor){}
 
     public RgbColour(System.Drawing.Color color) : this(color.R, color.G, color.B, color.A){}
     public RgbColour(double red, double green, double blue, double alpha) : base(alpha)

@@ -30,8 +30,8 @@ namespace CurveComponents.Colours {
     /// </summary>
     public bool IsVisible {
       get {
-        if (_w < 380) { return false; }
-        if (_w > 750) { return false; }
+        if (_w < Colour.MinWavelength) { return false; }
+        if (_w > Colour.MaxWavelength) { return false; }
         return true;
       }
     }

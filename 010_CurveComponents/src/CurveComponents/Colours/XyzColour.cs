@@ -14,7 +14,7 @@ namespace CurveComponents.Colours
 
     public XyzColour(double x, double y, double z) : this(x, y, z, 1f){}
 
-    public XyzColour(Color color) : base(color.A * (1.0 / 255.0))
+    public XyzColour(Color color) : base(color.A * ByteFactor)
     {
       double x, y, z;
       RgbToXyz(color.R * ByteFactor, color.G * ByteFactor, color.B * ByteFactor, out x, out y, out z);
