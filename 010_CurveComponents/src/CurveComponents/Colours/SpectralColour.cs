@@ -153,8 +153,7 @@ namespace CurveComponents.Colours
     public static int BandIndex(Wavelength wavelength)
     {
       if (!wavelength.IsVisible) return -1;
-      int bandIndex = (int)wavelength - MinWavelength;
-      return bandIndex;
+      return (int)wavelength - MinWavelength;
     }
 
     public double Luminance(int index)
