@@ -188,7 +188,7 @@ namespace VectorComponents.GridComponents
             double t;                                       
             if (crv is not null)                            
             {
-                for (int i = 0, loopTo = (int)cloud.Length - 1; i <= loopTo; i++)
+                for (int i = 0, loopTo = cloud.Length - 1; i <= loopTo; i++)
                 {
                     crv.ClosestPoint(cloud[i], out t);      
                     cloud[i] = crv.PointAt(t);
@@ -196,14 +196,14 @@ namespace VectorComponents.GridComponents
             }
             else if (brp is not null)                        
             {
-                for (int i = 0, loopTo1 = (int)cloud.Length - 1; i <= loopTo1; i++)
+                for (int i = 0, loopTo1 = cloud.Length - 1; i <= loopTo1; i++)
                 {
                     cloud[i] = brp.ClosestPoint(cloud[i]);
                 }
             }
             else if (msh is not null)                       
             {
-                for (int i = 0, loopTo2 = (int)cloud.Length - 1; i <= loopTo2; i++)
+                for (int i = 0, loopTo2 = cloud.Length - 1; i <= loopTo2; i++)
                 {
                     cloud[i] = msh.ClosestPoint(cloud[i]);
                 }
@@ -249,7 +249,7 @@ namespace VectorComponents.GridComponents
         private Vector3d[] Motion(Point3d[] A, Point3d[] B, double dampen) 
         {
             Vector3d[] velocity = new Vector3d[A.Length - 1 + 1];       
-            for (int i = 0, loopTo = (int)A.Length - 1; i <= loopTo; i++)
+            for (int i = 0, loopTo = A.Length - 1; i <= loopTo; i++)
                 velocity[i] = (B[i] - A[i]) * dampen;           
             return velocity;
         }
