@@ -141,7 +141,7 @@ namespace TheSwarm
     /// Leaves a 30 pixel margin around the layout circle for the corner buttons; can go negative on
     /// very small panels.
     /// </summary>
-    internal float Radius { get { return (float)Math.Min(this.Width * 0.5f, this.Height * 0.5f) - 30.0f; } }
+    internal float Radius { get { return Math.Min(this.Width * 0.5f, this.Height * 0.5f) - 30.0f; } }
 
     internal void DistributeObjects()
     {
