@@ -68,8 +68,8 @@ Namespace DomainComponents
         Dim lowdomain As Double = Double.MaxValue
         Dim highdomain As Double = Double.MinValue
         For index_inputs As Integer = 0 To values.Count - 1
-          lowdomain = System.Math.Min(CDbl(lowdomain), CDbl(values(index_inputs)))
-          highdomain = System.Math.Max(CDbl(highdomain), CDbl(values(index_inputs)))
+          lowdomain = System.Math.Min(lowdomain, values(index_inputs))
+          highdomain = System.Math.Max(highdomain, values(index_inputs))
         Next
         src = New Interval(lowdomain, highdomain)
       End If
