@@ -69,11 +69,11 @@ namespace Glasses
             // Kept in a field so the document from the last run that saved files stays reachable
             // after the solve.
             ghDocument = OnPingDocument();
-            var atives =ghDocument.ActiveObjects();
-            for (int i = 0; i < atives.Count; i++)
+            var activeObjects =ghDocument.ActiveObjects();
+            for (int i = 0; i < activeObjects.Count; i++)
             {
                 
-                IGH_ActiveObject obj = atives[i];
+                IGH_ActiveObject obj = activeObjects[i];
                 // Skips this component so its own icon is not written among the others. The
                 // counter still advances past it.
                 if (obj == this) continue;
