@@ -72,13 +72,11 @@ Namespace OperatorComponents
     Protected Overrides Function PtNum(A As Point3d, B As Double) As Object
       ' Each coordinate is raised separately. A negative coordinate with a fractional exponent
       ' gives NaN.
-      Dim P As Point3d = New Point3d(Math.Pow(A.X, B), Math.Pow(A.Y, B), Math.Pow(A.Z, B))
-      Return P
+      Return New Point3d(Math.Pow(A.X, B), Math.Pow(A.Y, B), Math.Pow(A.Z, B))
     End Function
 
     Protected Overrides Function VecNum(A As Vector3d, B As Double) As Object
-      Dim V As Vector3d = New Vector3d(Math.Pow(A.X, B), Math.Pow(A.Y, B), Math.Pow(A.Z, B))
-      Return V
+      Return New Vector3d(Math.Pow(A.X, B), Math.Pow(A.Y, B), Math.Pow(A.Z, B))
     End Function
 
     Protected Overrides Function ColNum(A As System.Drawing.Color, B As Double) As Object
