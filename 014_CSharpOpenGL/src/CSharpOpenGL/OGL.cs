@@ -129,9 +129,7 @@ namespace CSharpOpenGL
 		public static System.IntPtr GetFunctionPointerForExtensionMethod(string name)
 		{
             // Zero means no entry point was found under this name.
-            System.IntPtr pointer = wglGetProcAddress(name);
-			
-	        return pointer;
+            return wglGetProcAddress(name);
         }
         /// <summary>
         /// Returns null instead of throwing when no entry point exists, so callers can fall back
