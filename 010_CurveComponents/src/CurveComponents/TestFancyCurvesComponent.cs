@@ -64,7 +64,7 @@ namespace CurveComponents
       mgr.AddBooleanParameter("PatternBySegment", "BySeg", "Restart pattern at corners", GH_ParamAccess.item, true);
       // Default offset passes through the float cast unchanged; other values lose precision when
       // narrowed to float.
-      mgr.AddNumberParameter("PatternOffset", "O", "Offset to apply to patter", GH_ParamAccess.item, -1.2343210235867887e+38);
+      mgr.AddNumberParameter("PatternOffset", "O", "Offset to apply to patter", GH_ParamAccess.item, Rhino.RhinoMath.UnsetSingle);
       mgr.AddBooleanParameter("WorldPatternLengths", "W", "Patterns are defined and drawn in world lengths (if false, then scree lengths", GH_ParamAccess.item, true);
       // Negative taper position means no taper; see the check in SolveInstance.
       mgr.AddNumberParameter("TaperPosition", "TPos", "Position along curve to apply taper", GH_ParamAccess.item, -1.0);
