@@ -146,7 +146,7 @@ Namespace Grasshopper.Kernel.Types
       ElseIf GetType(T) Is GetType(GH_Curve) Then
         Dim plCurve As PolylineCurve = New PolylineCurve(New Point3d() {m_value.From, m_value.[To]})
         Dim res As Object = New GH_Curve(plCurve)
-        target = DirectCast(CType(res, Object), T)
+        target = DirectCast(res, T)
         Return True
       End If
 

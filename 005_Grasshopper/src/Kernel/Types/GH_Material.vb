@@ -506,7 +506,7 @@ Namespace Grasshopper.Kernel.Types
         Me.RdkMaterialRmtl = fileName
         ' The Xml is stored alongside the path so MaterialBestGuess still works if the file later
         ' disappears.
-        Me.RdkMaterialXml = DirectCast(cnt, RenderContent).Xml
+        Me.RdkMaterialXml = cnt.Xml
         mat.DocumentAssoc = Instances.ActiveRhinoDoc
 
         Me.m_value = New DisplayMaterial(mat.ToMaterial(RenderTexture.TextureGeneration.Skip))

@@ -324,7 +324,7 @@ Namespace Grasshopper.Kernel.Types
       If (QC_Type <> other.QC_Type) Then Return QC_Type.CompareTo(other.QC_Type)
 
       ' Once the types match, the other value must be a GH_Matrix, or this cast throws.
-      Dim b As Matrix = DirectCast(DirectCast(other, GH_Matrix).Value, Matrix)
+      Dim b As Matrix = DirectCast(other, GH_Matrix).Value
       ' An empty matrix sorts before any non-empty one, and two empty matrices are equal.
       If (m_value Is Nothing) Then
         If (b Is Nothing) Then

@@ -443,7 +443,7 @@ Namespace Grasshopper.Kernel.Types
             Dim str() As Rhino.Geometry.Curve = brp.DuplicateEdgeCurves()
             ' An edge index at or past the edge count leaves crv as Nothing. In that case EvCurve
             ' is called with Nothing.
-            If ((Not str Is Nothing) AndAlso (Me.m_refdata.m_RefIndex < CInt(str.Length))) Then
+            If ((Not str Is Nothing) AndAlso (Me.m_refdata.m_RefIndex < str.Length)) Then
               crv = str(Me.m_refdata.m_RefIndex)
             End If
           End If
@@ -500,7 +500,7 @@ Namespace Grasshopper.Kernel.Types
             ' reach the brep.
             Dim str() As Rhino.Geometry.Curve = DirectCast(ref.Geometry, Brep).DuplicateEdgeCurves()
 
-            If ((Not str Is Nothing) AndAlso (Me.ReferenceIndex() < CInt(str.Length))) Then
+            If ((Not str Is Nothing) AndAlso (Me.ReferenceIndex() < str.Length)) Then
               Return str(Me.ReferenceIndex())
             End If
           End If
@@ -522,7 +522,7 @@ Namespace Grasshopper.Kernel.Types
       End If
 
       ' A face index at or past the face count returns Nothing rather than throwing.
-      If ((Me.ReferenceIndex() >= CInt(brp.Faces.Count))) Then
+      If ((Me.ReferenceIndex() >= brp.Faces.Count)) Then
         Return Nothing
       End If
 

@@ -146,7 +146,7 @@ Namespace Grasshopper.Kernel.Undo.Actions
             Dim preview_obj As IGH_ActiveObject = CType(obj, IGH_ActiveObject)
 
             Dim old_locked As Boolean = preview_obj.Locked
-            preview_obj.Locked = CBool(m_locked)
+            preview_obj.Locked = m_locked
 
             preview_obj.Attributes.GetTopLevel.ExpireLayout()
 
@@ -190,7 +190,7 @@ Namespace Grasshopper.Kernel.Undo.Actions
                 Dim preview_obj As IGH_PreviewObject = CType(obj, IGH_PreviewObject)
 
                 Dim old_hidden As Boolean = preview_obj.Hidden
-                preview_obj.Hidden = CBool(m_hidden)
+                preview_obj.Hidden = m_hidden
                 obj.Attributes.GetTopLevel.ExpireLayout()
 
                 m_hidden = old_hidden
