@@ -427,8 +427,7 @@ Namespace Grasshopper.Kernel
     ''' <param name="data">Data to convert.</param>
     ''' <param name="rc">Conversion result.</param>
     Public Shared Function ToHatch_Secondary(data As Object, ByRef rc As Hatch) As Boolean
-      Dim rV = False
-      Return rV
+      Return False
     End Function
 
 #End Region
@@ -441,8 +440,7 @@ Namespace Grasshopper.Kernel
     ''' <param name="data">Data to convert.</param>
     ''' <param name="rc">Conversion result.</param>
     Public Shared Function ToTextDot_Secondary(data As Object, ByRef rc As TextDot) As Boolean
-      Dim rV = False
-      Return rV
+      Return False
     End Function
 
 #End Region
@@ -455,8 +453,7 @@ Namespace Grasshopper.Kernel
     ''' <param name="data">Data to convert.</param>
     ''' <param name="rc">Conversion result.</param>
     Public Shared Function ToTextEntity_Secondary(data As Object, ByRef rc As TextEntity) As Boolean
-      Dim rV = False
-      Return rV
+      Return False
     End Function
 
 #End Region
@@ -469,8 +466,7 @@ Namespace Grasshopper.Kernel
     ''' <param name="data">Data to convert.</param>
     ''' <param name="rc">Conversion result.</param>
     Public Shared Function ToLeader_Secondary(data As Object, ByRef rc As Leader) As Boolean
-      Dim rV = False
-      Return rV
+      Return False
     End Function
 
 #End Region
@@ -483,8 +479,7 @@ Namespace Grasshopper.Kernel
     ''' <param name="data">Data to convert.</param>
     ''' <param name="rc">Conversion result.</param>
     Public Shared Function ToDimension_Secondary(data As Object, ByRef rc As Dimension) As Boolean
-      Dim rV = False
-      Return rV
+      Return False
     End Function
 
 #End Region
@@ -497,8 +492,7 @@ Namespace Grasshopper.Kernel
     ''' <param name="data">Data to convert.</param>
     ''' <param name="rc">Conversion result.</param>
     Public Shared Function ToAnnotationBase_Secondary(data As Object, ByRef rc As AnnotationBase) As Boolean
-      Dim flagged = False
-      Return flagged
+      Return False
     End Function
 
 #End Region

@@ -57,8 +57,7 @@ Public MustInherit Class GH_PersistentReferenceParam(Of T As {Class, IGH_Referen
       Return Nothing
     End If
 
-    Dim temp As T = CType(Activator.CreateInstance(Of T)(), T)
-    Return temp
+    Return Activator.CreateInstance(Of T)()
   End Function
 
   Protected Overrides Sub OnVolatileDataCollected()

@@ -70,9 +70,7 @@ Namespace Grasshopper.Kernel.Components
 
     Public Overrides ReadOnly Property Exposure() As GH_Exposure
       Get
-        Dim expo As GH_Exposure = GH_Exposure.dropdown Or GH_Exposure.tertiary
-
-        Return expo
+        Return GH_Exposure.dropdown Or GH_Exposure.tertiary
       End Get
     End Property
 

@@ -147,8 +147,7 @@ Namespace Grasshopper.Kernel.Expressions
       ' caller gets Nothing, and the message is added to sMessages. sMessages must not be
       ' Nothing, or the catch block itself throws.
       Try
-        Dim rc As GH_Variant = Run(args)
-        Return rc
+        Return Run(args)
       Catch ex As Exception
         sMessages.Add(ex.Message)
         Return Nothing

@@ -136,8 +136,7 @@ Namespace Grasshopper.Kernel.Parameters
     End Property
 
     Protected Friend Overrides Function HtmlHelp_Source() As String
-      Dim help As String = "<p>Here we go again!</p>"
-      Return help
+      Return "<p>Here we go again!</p>"
     End Function
 
 #Region "IGH_PreviewObject Members"

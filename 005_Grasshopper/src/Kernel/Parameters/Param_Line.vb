@@ -204,9 +204,7 @@ Namespace Grasshopper.Kernel.Parameters
         new_Range(1) = Math.Max(new_Range(1), t_values(i))
       Next
 
-      Dim outLine = New Line(P.PointAt(new_Range(0)), P.PointAt(new_Range(1)))
-
-      Return outLine
+      Return New Line(P.PointAt(new_Range(0)), P.PointAt(new_Range(1)))
     End Function
 
   End Class

@@ -26,9 +26,7 @@ Namespace Grasshopper.Kernel.Parameters
       Inherits ItemGumball
       Public Overrides Function OnMouseMove(ByVal e As Rhino.UI.MouseCallbackEventArgs) As Boolean
         ' Mouse moves are handled entirely by the base gumball.
-        Dim handled = MyBase.OnMouseMove(e)
-
-        Return handled
+        Return MyBase.OnMouseMove(e)
       End Function
     End Class
   End Class

@@ -517,8 +517,7 @@ Namespace Grasshopper.Kernel.Special
       ' If the inflated boxes give no union, no outline is produced.
       If GH_GDI_Util.BoxUnion(inflated) Is Nothing Then Return Nothing
 
-      Dim path As GraphicsPath = GH_GDI_Util.FilletBoxOutline(inflated, 20)
-      Return path
+      Return GH_GDI_Util.FilletBoxOutline(inflated, 20)
     End Function
 
     ''' <summary>
