@@ -697,8 +697,8 @@ Namespace Grasshopper.Kernel.Attributes
 
       ' NormalizedParameterAt extrapolates outside 3..9, so the radius is clamped back into
       ' 1.5..3.
-      rad = Math.Min(rad, 3.0F)
-      rad = Math.Max(rad, 1.5F)
+      rad = Math.Min(rad, InsertParamRegion.RadiusMax)
+      rad = Math.Max(rad, InsertParamRegion.RadiusMin)
       bounds = New RectangleF(bx - rad, by - rad, 2 * rad, 2 * rad)
 
       Dim clr_bnd As Color

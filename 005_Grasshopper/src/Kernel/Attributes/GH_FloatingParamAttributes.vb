@@ -55,7 +55,7 @@ Namespace Grasshopper.Kernel.Attributes
                 'When the component is in icon display mode.
 
                 'Create bounds that depend on a fixed icon-size.
-                Bounds = New RectangleF(Pivot.X - 25, Pivot.Y - 12, 50, 24)
+                Bounds = New RectangleF(Pivot.X - 25, Pivot.Y - 12, DefaultWidth, IconHeight)
                 ' Snap to whole pixels. For a pivot at (100,100) the icon box is (75,88,50,24).
                 Bounds = GH_Convert.ToRectangle(Bounds)
 
@@ -69,7 +69,7 @@ Namespace Grasshopper.Kernel.Attributes
                 Dim rectWidth As Single = Math.Max(nameWidth + 10, GH_FloatingParamAttributes.DefaultWidth)
 
                 ' Centred on the pivot, with a fixed height of 20.
-                Bounds = New RectangleF(Pivot.X - (0.5F * rectWidth), Pivot.Y - (0.5F * 20), rectWidth, 20)
+                Bounds = New RectangleF(Pivot.X - (0.5F * rectWidth), Pivot.Y - (0.5F * TextHeight), rectWidth, TextHeight)
                 Bounds = GH_Convert.ToRectangle(Bounds)
             End If
 

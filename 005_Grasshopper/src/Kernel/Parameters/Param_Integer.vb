@@ -261,7 +261,7 @@ Namespace Grasshopper.Kernel.Parameters
       If SourceCount = 0 Then
         If Kind = GH_ParamKind.input OrElse Kind = GH_ParamKind.floating Then
           ' Starts at a value that no menu check matches unless a named value equals it.
-          Dim input As Integer = -2147483647
+          Dim input As Integer = Rhino.RhinoMath.UnsetIntIndex
 
           Dim item As GH_Integer
           ' A choice is checked only when exactly one persistent value exists and equals it.

@@ -103,7 +103,7 @@ Namespace Grasshopper.Kernel.Utility
         End If
         ' Any valid vector shorter than this fixed threshold reports Yes, including the zero
         ' vector.
-        If m_vector.Length < 2.3283064365386963E-10 Then
+        If m_vector.Length < Rhino.RhinoMath.ZeroTolerance Then
           Return "Yes"
         End If
         Return "No"

@@ -24,7 +24,7 @@ Public Class Cell3
 
     m_center = center
     Dim corners As Point3d() = box.GetCorners()
-    Me.Tolerance = -1.23432101234321E+308
+    Me.Tolerance = RhinoMath.UnsetValue
 
 
     If corners IsNot Nothing AndAlso corners.Length >= 8 Then
