@@ -126,13 +126,13 @@ Namespace Grasshopper.Kernel
 
     Public Sub Clear(isolate As Boolean)
       ' Iterates a copy because each unregister call removes from m_in.
-      Dim ititems = New List(Of IGH_Param)(m_in)
-      For Each item In ititems
+      Dim inputs = New List(Of IGH_Param)(m_in)
+      For Each item In inputs
         UnregisterInputParameter(item, isolate)
       Next
 
-      Dim otitems = New List(Of IGH_Param)(m_out)
-      For Each item In otitems
+      Dim outputs = New List(Of IGH_Param)(m_out)
+      For Each item In outputs
         UnregisterOutputParameter(item, isolate)
       Next
 

@@ -855,8 +855,8 @@ Namespace Grasshopper.Kernel
         G.SmoothingMode = SmoothingMode.None
         If Owner Is Nothing Then
           Dim rc As Rectangle = ClientBounds
-          Using mld As New Pen(ErrorHint, 2)
-            G.DrawRectangle(mld, rc)
+          Using errorPen As New Pen(ErrorHint, 2)
+            G.DrawRectangle(errorPen, rc)
           End Using
 
           Using brush As New SolidBrush(ErrorHint)

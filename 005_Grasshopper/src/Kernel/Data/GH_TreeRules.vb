@@ -751,8 +751,8 @@ Namespace Grasshopper.Kernel.Data
     ''' Only path rules are scanned; the item rule is not.
     ''' </summary>
     Private Function ContainsRule(rule As GH_RuleKind) As Boolean
-      For Each rulle As IGH_Rule In Me.m_pathRules
-        If rulle.Kind = rule Then Return True
+      For Each pathRule As IGH_Rule In Me.m_pathRules
+        If pathRule.Kind = rule Then Return True
       Next
       Return False
     End Function

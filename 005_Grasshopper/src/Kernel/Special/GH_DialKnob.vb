@@ -411,8 +411,8 @@ Namespace Grasshopper.Kernel.Special
 
       ' This shrinks the box to a centred band about 12 px tall. The odd parity of the height can
       ' add one pixel.
-      Dim guh As Integer = (box.Height \ 2) - 6
-      Call box.Inflate(0, -guh)
+      Dim inset As Integer = (box.Height \ 2) - 6
+      Call box.Inflate(0, -inset)
 
       Dim topBadge As Rectangle = Rectangle.Empty
       ' The nickname is drawn only when it differs from the default "Knob". In that case the band
@@ -640,8 +640,8 @@ Namespace Grasshopper.Kernel.Special
       ' Only the fractional part of Value/Range is kept, so the dial repeats every Range. Value
       ' 2.75 with Range 1 gives 0.75 × 2π, which is 270°. Value -0.25 also gives 0.75, because
       ' Floor rounds toward negative infinity.
-      Dim fra As Double = div - Math.Floor(div)
-      Return fra * 2 * Math.PI
+      Dim fraction As Double = div - Math.Floor(div)
+      Return fraction * 2 * Math.PI
     End Function
     Public Sub RepairValue()
       ' The value is rounded first and then clamped to limits rounded to the same number of

@@ -203,10 +203,10 @@ Namespace Grasshopper.Kernel.Special
     End Function
 
     Public Function CreateParameter(side As GH_ParameterSide, index As Integer) As IGH_Param Implements IGH_VariableParameterComponent.CreateParameter
-      Dim nup As New Param_Number
+      Dim output As New Param_Number
       ' The output is inserted at the same index as the new input, so input i always pairs with
       ' output i.
-      Params.RegisterOutputParam(nup, index)
+      Params.RegisterOutputParam(output, index)
 
       Dim domain As New Param_Interval
       domain.SetPersistentData(New Interval(0, 1))
