@@ -704,7 +704,7 @@ Namespace Grasshopper.Kernel.Types
         Get
           ' Unreferenced geometry shows "none".
           If Owner.IsReferencedGeometry Then
-            Return String.Format("{0}", CType(Owner, GH_ClippingPlane).ReferenceID)
+            Return String.Format("{0}", Owner.ReferenceID)
           Else
             Return "none"
           End If
@@ -715,9 +715,9 @@ Namespace Grasshopper.Kernel.Types
           If Owner.IsReferencedGeometry Then
             Try
               Dim ID As New Guid(value)
-              CType(Owner, GH_ClippingPlane).ReferenceID = ID
-              CType(Owner, GH_ClippingPlane).ClearCaches()
-              CType(Owner, GH_ClippingPlane).LoadGeometry()
+              Owner.ReferenceID = ID
+              Owner.ClearCaches()
+              Owner.LoadGeometry()
             Catch ex As Exception
             End Try
           End If
@@ -728,7 +728,7 @@ Namespace Grasshopper.Kernel.Types
       ReadOnly Property AnnotationStyle As String
         Get
           ' An invalid wrapper shows an empty style.
-          If Not CType(Owner, GH_ClippingPlane).IsValid Then Return String.Empty
+          If Not Owner.IsValid Then Return String.Empty
           Return CType(Owner.AnnotationStyle?.Path, Rhinoceros.ModelContentName)
         End Get
       End Property
@@ -736,7 +736,7 @@ Namespace Grasshopper.Kernel.Types
       <DisplayName("Label Style"), Category("Style")>
       Public ReadOnly Property LabelStyle() As SectionLabelStyle
         Get
-          If Not CType(Owner, GH_ClippingPlane).IsValid Then
+          If Not Owner.IsValid Then
             ' Nothing becomes the enum's default value here; Depth and CustomDepth likewise return
             ' 0 and False for invalid wrappers.
             Return Nothing
@@ -749,8 +749,8 @@ Namespace Grasshopper.Kernel.Types
       <DisplayName("Depth"), Category("Geometry")>
       Public ReadOnly Property Depth() As Double
         Get
-          If CType(Owner, GH_ClippingPlane).IsValid Then
-            Return CType(Owner, GH_ClippingPlane).Value.PlaneDepth
+          If Owner.IsValid Then
+            Return Owner.Value.PlaneDepth
           Else
             Return Nothing
           End If
@@ -759,8 +759,8 @@ Namespace Grasshopper.Kernel.Types
       <DisplayName("Custom Depth"), Category("Geometry")>
       Public ReadOnly Property CustomDepth() As Boolean
         Get
-          If CType(Owner, GH_ClippingPlane).IsValid Then
-            Return CType(Owner, GH_ClippingPlane).Value.PlaneDepthEnabled
+          If Owner.IsValid Then
+            Return Owner.Value.PlaneDepthEnabled
           Else
             Return Nothing
           End If
@@ -772,7 +772,7 @@ Namespace Grasshopper.Kernel.Types
        RefreshProperties(RefreshProperties.All)>
       Public ReadOnly Property Origin() As GH_Point3d_Wrapper
         Get
-          With CType(Owner, GH_ClippingPlane).Value.Plane
+          With Owner.Value.Plane
             Return New GH_Point3d_Wrapper(.Origin, AddressOf O_Changed)
           End With
         End Get
@@ -781,9 +781,9 @@ Namespace Grasshopper.Kernel.Types
       Private Sub O_Changed(ByVal sender As GH_Point3d_Wrapper, ByVal point As Point3d)
         ' Plane is a structure, so the copy is edited and then assigned back; editing Value.Plane
         ' in place would have no effect.
-        Dim p = CType(Owner, GH_ClippingPlane).Value.Plane
+        Dim p = Owner.Value.Plane
         p.Origin = point
-        CType(Owner, GH_ClippingPlane).Value.Plane = p
+        Owner.Value.Plane = p
       End Sub
 
       <Description("Plane X-Axis"),
@@ -792,17 +792,17 @@ Namespace Grasshopper.Kernel.Types
         RefreshProperties(RefreshProperties.All)>
       Public ReadOnly Property XAxis() As GH_Vector3d_Wrapper
         Get
-          With CType(Owner, GH_ClippingPlane).Value.Plane
+          With Owner.Value.Plane
             Return New GH_Vector3d_Wrapper(.XAxis, AddressOf X_Changed)
           End With
         End Get
       End Property
 
       Private Sub X_Changed(sender As GH_Vector3d_Wrapper, vector As Vector3d)
-        Dim p = CType(Owner, GH_ClippingPlane).Value.Plane
+        Dim p = Owner.Value.Plane
 
         ' The adjusted plane must be assigned back for the change to reach the surface.
-        CType(Owner, GH_ClippingPlane).Value.Plane = GH_PlaneModifier.Set_X(p, vector)
+        Owner.Value.Plane = GH_PlaneModifier.Set_X(p, vector)
       End Sub
 
       <Description("Plane Y-Axis"),
@@ -811,16 +811,16 @@ Namespace Grasshopper.Kernel.Types
         RefreshProperties(RefreshProperties.All)>
       Public ReadOnly Property YAxis() As GH_Vector3d_Wrapper
         Get
-          With CType(Owner, GH_ClippingPlane).Value.Plane
+          With Owner.Value.Plane
             Return New GH_Vector3d_Wrapper(.YAxis, AddressOf Y_Changed)
           End With
         End Get
       End Property
 
       Private Sub Y_Changed(sender As GH_Vector3d_Wrapper, vector As Vector3d)
-        Dim p = CType(Owner, GH_ClippingPlane).Value.Plane
+        Dim p = Owner.Value.Plane
 
-        CType(Owner, GH_ClippingPlane).Value.Plane = GH_PlaneModifier.Set_Y(p, vector)
+        Owner.Value.Plane = GH_PlaneModifier.Set_Y(p, vector)
       End Sub
 
       <Description("Plane Z-Axis"),
@@ -829,16 +829,16 @@ Namespace Grasshopper.Kernel.Types
         RefreshProperties(RefreshProperties.All)>
       Public ReadOnly Property ZAxis() As GH_Vector3d_Wrapper
         Get
-          With CType(Owner, GH_ClippingPlane).Value.Plane
+          With Owner.Value.Plane
             Return New GH_Vector3d_Wrapper(.ZAxis, AddressOf Z_Changed)
           End With
         End Get
       End Property
 
       Private Sub Z_Changed(sender As GH_Vector3d_Wrapper, vector As Vector3d)
-        Dim p = CType(Owner, GH_ClippingPlane).Value.Plane
+        Dim p = Owner.Value.Plane
 
-        CType(Owner, GH_ClippingPlane).Value.Plane = GH_PlaneModifier.Set_Z(p, vector)
+        Owner.Value.Plane = GH_PlaneModifier.Set_Z(p, vector)
       End Sub
 
     End Class
