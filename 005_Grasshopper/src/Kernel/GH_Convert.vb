@@ -574,7 +574,7 @@ Namespace Grasshopper.Kernel
           ' gets the same range checks and rounding.
           Return ToInt32_Secondary(v._Double, destination)
         ElseIf (v.Type = Expressions.GH_VariantType.bool) Then
-          If (v._Bool) Then destination = CType(1, Int32) Else destination = 0
+          If (v._Bool) Then destination = 1 Else destination = 0
           Return True
         ElseIf (v.Type = Expressions.GH_VariantType.string) Then
           ' A string result from the expression is converted again from the start.
@@ -1058,7 +1058,7 @@ Namespace Grasshopper.Kernel
     ''' </summary>
     Public Shared Function ReadCommonObject(Of T As Rhino.Runtime.CommonObject)(ByVal reader As Root.Serialization.GH_IReader, ByRef data As T) As Boolean
       If Not reader.ItemExists("ON_Data") Then Return False
-      Dim obj As T = TryCast(ByteArrayToCommonObject(Of T)(reader.GetByteArray("ON_Data")), T)
+      Dim obj As T = ByteArrayToCommonObject(Of T)(reader.GetByteArray("ON_Data"))
       If obj Is Nothing Then Return False
       data = obj
       Return True

@@ -29,7 +29,7 @@ Public MustInherit Class GH_PersistentReferenceParam(Of T As {Class, IGH_Referen
     Get
       ' Uses the TypeNameAttribute on the data type when present. Otherwise it falls back to the
       ' base name.
-      Dim nametag As TypeNameAttribute = CType(System.Reflection.CustomAttributeExtensions.GetCustomAttribute(Of TypeNameAttribute)(Me.Type), TypeNameAttribute)
+      Dim nametag As TypeNameAttribute = System.Reflection.CustomAttributeExtensions.GetCustomAttribute(Of TypeNameAttribute)(Me.Type)
       If nametag IsNot Nothing Then
         Return nametag.TypeName
       End If

@@ -320,7 +320,7 @@ Namespace Grasshopper.Kernel.Parameters
       If text.Length = 0 Then
         sender.TextBoxItem.ForeColor = SystemColors.WindowText
       Else
-        Dim val As String = CStr(text)
+        Dim val As String = text
         Dim tmp As Integer = 0
         If GH_Convert.ToInt32(val, tmp, GH_Conversion.Secondary) Then
           sender.TextBoxItem.ForeColor = SystemColors.WindowText

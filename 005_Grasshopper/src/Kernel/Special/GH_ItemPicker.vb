@@ -229,7 +229,7 @@ Namespace Grasshopper.Kernel.Special
         ElseIf CType(m_scroller.Bounds, RectangleF).Contains(e.CanvasLocation) Then
           ' MouseDown reports whether a drag began. Mouse capture is held only in that case, so a
           ' plain click does not keep the canvas captured.
-          DraggingIndex = CBool(m_scroller.MouseDown(e.WinFormsEventArgs, e.CanvasLocation))
+          DraggingIndex = m_scroller.MouseDown(e.WinFormsEventArgs, e.CanvasLocation)
           If DraggingIndex Then
             Return GH_ObjectResponse.Capture
           Else

@@ -484,7 +484,7 @@ Namespace Grasshopper.Kernel.Types
         ' The Xml is read while the copy is detached from any document. The copy is attached to
         ' the active document only afterwards.
         cpy.DocumentAssoc = Nothing
-        Me.RdkMaterialXml = DirectCast(cpy, RenderContent).Xml
+        Me.RdkMaterialXml = cpy.Xml
         cpy.DocumentAssoc = Instances.ActiveRhinoDoc
 
         Me.m_value = New DisplayMaterial(material.ToMaterial(RenderTexture.TextureGeneration.Skip))

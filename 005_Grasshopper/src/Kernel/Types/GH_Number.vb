@@ -83,7 +83,7 @@ Namespace Grasshopper.Kernel.Types
       If GetType(T).IsAssignableFrom(GH_TypeLib.t_double) Then
         ' Boxing first lets the Double convert to any T that Double is assignable to, such as
         ' Double, Object or IComparable.
-        Dim ptr As Object = CType(m_value, Double)
+        Dim ptr As Object = m_value
         target = CType(ptr, T)
         Return True
       End If
@@ -103,7 +103,7 @@ Namespace Grasshopper.Kernel.Types
     Public Function QC_Hash() As Integer Implements IGH_QuickCast.QC_Hash
       ' Rounding to 9 decimals lets values that differ only past the ninth decimal usually share a
       ' hash. For example, 0.1+0.2 (0.30000000000000004) and 0.3 both hash as 0.3.
-      Dim rnd As Double = System.Math.Round(CDbl(m_value), 9)
+      Dim rnd As Double = System.Math.Round(m_value, 9)
       Return rnd.GetHashCode()
     End Function
 
@@ -111,18 +111,18 @@ Namespace Grasshopper.Kernel.Types
       Select Case other.QC_Type
 
         Case GH_QuickCastType.bool
-        Return Math.Abs(other.QC_Int() - CDbl(m_value))
+        Return Math.Abs(other.QC_Int() - m_value)
 
         Case GH_QuickCastType.int
-        Return Math.Abs(other.QC_Int() - CDbl(m_value))
+        Return Math.Abs(other.QC_Int() - m_value)
 
         Case GH_QuickCastType.num
-        Return Math.Abs(other.QC_Num() - CDbl(m_value))
+        Return Math.Abs(other.QC_Num() - m_value)
 
         Case GH_QuickCastType.text
         ' Text comparison is handed to the text side with the same formatting as ToString, so the
         ' distance follows the text rules.
-        Return other.QC_Distance(New GH_String(GH_Format.FormatDouble(CDbl(m_value))))
+        Return other.QC_Distance(New GH_String(GH_Format.FormatDouble(m_value)))
 
       End Select
       Throw New InvalidOperationException("GH_Number.QC_Distance cannot be called with a parameter of type " & other.[GetType]().FullName)
@@ -184,7 +184,7 @@ Namespace Grasshopper.Kernel.Types
     Public Function QC_Col() As System.Drawing.Color Implements IGH_QuickCast.QC_Col
       ' The value is clamped to 0..1 and scaled to a grey level. Convert.ToInt32 rounds half to
       ' even, so 0.5 becomes 127.5 and then 128.
-      Dim num As Integer = Convert.ToInt32(Math.Min(Math.Max(CDbl(m_value), 0.0), 1.0) * 255.0)
+      Dim num As Integer = Convert.ToInt32(Math.Min(Math.Max(m_value, 0.0), 1.0) * 255.0)
       Return System.Drawing.Color.FromArgb(num, num, num)
     End Function
 
@@ -203,8 +203,8 @@ Namespace Grasshopper.Kernel.Types
 
       Dim dbl As Double = other.QC_Num()
       ' Values closer than 1e-9 count as equal, so 0.1+0.2 compared with 0.3 returns 0.
-      If Math.Abs(CDbl(dbl - m_value)) < 0.000000001 Then Return 0
-      Return CDbl(m_value).CompareTo(dbl)
+      If Math.Abs(dbl - m_value) < 0.000000001 Then Return 0
+      Return m_value.CompareTo(dbl)
     End Function
 
     Public Function CompareTo(ByVal other As GH_Number) As Integer Implements IComparable(Of GH_Number).CompareTo
@@ -218,7 +218,7 @@ Namespace Grasshopper.Kernel.Types
 
     Public Overrides Function Write(writer As GH_IWriter) As Boolean
       ' Read looks up the same "number" key, so both must change together.
-      writer.SetDouble("number", CDbl(m_value))
+      writer.SetDouble("number", m_value)
       Return True
     End Function
 
