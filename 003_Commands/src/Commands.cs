@@ -181,8 +181,7 @@ namespace Commands
                         // native code calls back after CallSignedDistancePrototype has removed the
                         // entry.
                         var t = _dict[serialNumber];
-                        double rc = t.Distance(new Point3d(x, y, z));
-                        return rc;
+                        return t.Distance(new Point3d(x, y, z));
                     }
                     catch (Exception exception)
                     {

@@ -36,8 +36,7 @@ namespace Commands.Commands
             dlg.Content = panel;
 
             // Blocks until the dialog closes, then hands back its result as the command result.
-            var dialogResult = dlg.ShowModal(RhinoEtoApp.MainWindow);
-            return dialogResult;
+            return dlg.ShowModal(RhinoEtoApp.MainWindow);
         }
     }
 }

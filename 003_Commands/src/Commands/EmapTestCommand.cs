@@ -36,8 +36,7 @@ namespace Commands.Commands
             dlg.Content = panel;
 
             // The dialog's result becomes the command result.
-            var dialogResult = dlg.ShowModal(RhinoEtoApp.MainWindow);
-            return dialogResult;
+            return dlg.ShowModal(RhinoEtoApp.MainWindow);
         }
     }
 }

@@ -239,8 +239,7 @@ namespace Commands.Commands
             // With absolute scales 1, 1, 1 the tolerance is 3e-10 + SqrtEpsilon. Mirrored
             // instances also count as scaled to one because of the absolute values.
             double tol = 1e-10 * (x + y + z) + Rhino.RhinoMath.SqrtEpsilon;
-            bool rc = (Math.Abs(x - 1.0) < tol && Math.Abs(y - 1.0) < tol && Math.Abs(z - 1.0) < tol);
-            return rc;
+            return (Math.Abs(x - 1.0) < tol && Math.Abs(y - 1.0) < tol && Math.Abs(z - 1.0) < tol);
         }
     }
 }

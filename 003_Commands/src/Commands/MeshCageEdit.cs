@@ -23,8 +23,7 @@ namespace Commands.Commands
 
     static ObjectType SpaceMorphObjectFilter()
     {
-      ObjectType filter = ObjectType.AnyObject;
-      return filter;   
+      return ObjectType.AnyObject;
     }
 
     /// <summary>

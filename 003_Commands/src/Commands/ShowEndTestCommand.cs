@@ -34,8 +34,7 @@ namespace Commands.Commands
             dlg.Content = panel;
 
             // The command reports whatever result the modal dialog closes with.
-            var dialogResult = dlg.ShowModal(RhinoEtoApp.MainWindow);
-            return dialogResult;
+            return dlg.ShowModal(RhinoEtoApp.MainWindow);
         }
     }
 }

@@ -19,8 +19,7 @@ namespace Commands.Commands
             using (var dlg = new CommandDialog())
             {
                 dlg.Content = new ContentPanel();
-                var dialogResult = dlg.ShowModal(RhinoEtoApp.MainWindow);
-                return dialogResult;
+                return dlg.ShowModal(RhinoEtoApp.MainWindow);
             }
         }
 

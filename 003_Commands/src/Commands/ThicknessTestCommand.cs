@@ -31,8 +31,7 @@ namespace Commands.Commands
             dlg.Content = panel;
 
             // The command returns the result the dialog was closed with.
-            var dialogResult = dlg.ShowModal(RhinoEtoApp.MainWindow);
-            return dialogResult;
+            return dlg.ShowModal(RhinoEtoApp.MainWindow);
         }
     }
 }

@@ -33,8 +33,7 @@ namespace Commands.Commands
             dlg.Content = panel;
 
             // The dialog's closing result is returned unchanged.
-            var dialogResult = dlg.ShowModal(RhinoEtoApp.MainWindow);
-            return dialogResult;
+            return dlg.ShowModal(RhinoEtoApp.MainWindow);
         }
     }
 }

@@ -148,8 +148,7 @@ public class PluginInformation : ViewModel
   {
     get
     {
-      var version = Localization.LocalizeString("Version: ", 1349) + Info.Version;
-      return version;
+      return Localization.LocalizeString("Version: ", 1349) + Info.Version;
     }
   }
 

@@ -114,8 +114,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
     public TableLayout CreateOptionsList()
     {
-      var table = new TableLayout();
-      return table;
+      return new TableLayout();
     }
 
     public TableLayout CreateUi()

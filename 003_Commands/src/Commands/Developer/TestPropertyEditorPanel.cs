@@ -71,8 +71,7 @@ namespace Commands.Commands.Developer
         ClientSize = new Size(420, 640),
         Content = panel
       };
-      var rc = x.ShowSemiModal(doc, RhinoEtoApp.MainWindow);
-      return rc;
+      return x.ShowSemiModal(doc, RhinoEtoApp.MainWindow);
     }
 
     /// <summary>

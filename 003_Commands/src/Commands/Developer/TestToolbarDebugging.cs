@@ -39,8 +39,7 @@ namespace Commands.Commands.Developer
           HostUtils.DebugString($"mismatch count = {mismatchCount}; real guid diff = {realGuidDifferenceCount}");
         }
       }
-      var rc = Result.Success;
-      return rc;
+      return Result.Success;
     }
 
   }

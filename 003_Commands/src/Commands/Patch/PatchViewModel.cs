@@ -1773,8 +1773,7 @@ namespace Commands.Commands.Patch
     {
       var ids = PatchCommand.ToIntArray(forObject);
       hr.SetInts(0, ids);
-      var rc = Model.RecordHistory(hr);
-      return rc;
+      return Model.RecordHistory(hr);
     }
 
     /// <summary>

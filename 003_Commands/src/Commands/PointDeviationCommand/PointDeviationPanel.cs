@@ -42,8 +42,7 @@ namespace Commands.Commands.PointDeviationCommand
     /// </summary>
     public static PointDeviationPanel FromDocument(uint documentSerialNumber)
     {
-      PointDeviationPanel panel = Panels.GetPanel<PointDeviationPanel>(documentSerialNumber);
-      return panel;
+      return Panels.GetPanel<PointDeviationPanel>(documentSerialNumber);
     }
 
     private RhinoLayout.SpacingType SpacingType => RhinoLayout.SpacingType.Large;

@@ -14,8 +14,7 @@ namespace Commands.Commands.TabPanels
             if (mode == Rhino.Commands.RunMode.Scripted)
                 return RunScriptCommand(doc);
 
-            var result = Rhino.UI.Internal.TabPanels.Controls.WindowLayoutsDialog.Show(doc, null);
-            return result;
+            return Rhino.UI.Internal.TabPanels.Controls.WindowLayoutsDialog.Show(doc, null);
         }
 
         Rhino.Commands.Result RunScriptCommand(Rhino.RhinoDoc doc)

@@ -549,8 +549,7 @@ namespace Commands.Commands.TestCommands
                         Point2d? min_intersection = FindGridPointOnLine(in offset_line);
                         if (min_intersection != null)
                         {
-                            var result = offset_line.From.DistanceTo(min_intersection.Value);
-                            return result;
+                            return offset_line.From.DistanceTo(min_intersection.Value);
                         }
 
                         return double.NaN;

@@ -239,8 +239,7 @@ namespace Commands.UI.DraftAngleAnalysis
             if (obj == null)
               return null;
 
-            var silhouettes1 = (Silhouette.ComputeDraftCurve(obj, draftAngle, directionVector3D, tolerance, angleTolerance, cancelToken));
-            return silhouettes1;
+            return Silhouette.ComputeDraftCurve(obj, draftAngle, directionVector3D, tolerance, angleTolerance, cancelToken);
           }
 
           void OnTaskCompleted(object sender, TaskCompleteEventArgs e)

@@ -269,8 +269,7 @@ namespace Commands.UI.ThicknessAnalysis
 		{
 			var x = b.X - a.X;
 			var y = b.Y - a.Y;
-			var d = (float)Math.Sqrt(x*x + y*y);
-			return d;
+			return (float)Math.Sqrt(x*x + y*y);
 		}
 	}
 
