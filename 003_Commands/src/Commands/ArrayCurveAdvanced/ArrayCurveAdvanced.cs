@@ -184,7 +184,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 ez = Math.Abs(m_cached_bounding_box.Max.Z - m_cached_bounding_box.Min.Z);
             }
             // The outer Math.Max simply picks the larger of the two tolerances.
-            double eps = Math.Max(2.3283064365386963E-10, 1e-12);
+            double eps = Math.Max(RhinoMath.ZeroTolerance, 1e-12);
             double nativeMax = Math.Max(ex, Math.Max(ey, ez));
             // A zero-size object falls back to a reference size of 1 so the fallback ratio never
             // divides by zero.
@@ -217,7 +217,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
             var seamArcs = new List<double>();
             double totalLength = curve.GetLength();
             // A curve with no measurable length gets no seams.
-            if (totalLength <= 2.3283064365386963E-10) return seamArcs;
+            if (totalLength <= RhinoMath.ZeroTolerance) return seamArcs;
 
             // Convert each reference parameter to a valid arclength position and clamp to [0, curveLength].
             var rawArcs = new List<double>();
@@ -233,7 +233,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
             rawArcs.Sort();
 
             // Collapse near-duplicates so coincident references don't spawn a ghost seam.
-            double dupThreshold = Math.Max(totalLength * 1e-6, 2.3283064365386963E-10);
+            double dupThreshold = Math.Max(totalLength * 1e-6, RhinoMath.ZeroTolerance);
             var arcs = new List<double>();
             foreach (double la in rawArcs)
             {
@@ -255,7 +255,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
             // The closed layout applies only when the unused length is at most 1.5 mean gaps.
             // Example: five marks 0, 20, 40, 60, 80 on a closed curve of length 100 give span 80,
             // pitch 20 and wrap gap 20, so seams fall at 10, 30, 50, 70 and 90.
-            if (curve.IsClosed && pitch > 2.3283064365386963E-10 && wrapGap <= 1.5 * pitch)
+            if (curve.IsClosed && pitch > RhinoMath.ZeroTolerance && wrapGap <= 1.5 * pitch)
             {
                 // A closed curve has no outside: the marks already encircle it, so the seams just slot
                 // midway between consecutive marks — wrapping back onto the first.
@@ -279,12 +279,12 @@ namespace Commands.Commands.ArrayCurveAdvanced
             double firstEdgeOff = arcs[0] - 0.5 * (arcs[1] - arcs[0]);
             // A first seam that lands before the curve start is dropped rather than clamped; only
             // values within tolerance of zero are clamped to zero.
-            if (firstEdgeOff >= -2.3283064365386963E-10) seamArcs.Add(Math.Max(0.0, firstEdgeOff));
+            if (firstEdgeOff >= -RhinoMath.ZeroTolerance) seamArcs.Add(Math.Max(0.0, firstEdgeOff));
             for (int i = 0; i < n - 1; i++) seamArcs.Add(0.5 * (arcs[i] + arcs[i + 1]));
             double lastEdgeOff = arcs[n - 1] + 0.5 * (arcs[n - 1] - arcs[n - 2]);
             // Likewise, a last seam that lands past the curve end is dropped, and only values
             // within tolerance are clamped to the length.
-            if (lastEdgeOff <= totalLength + 2.3283064365386963E-10) seamArcs.Add(Math.Min(totalLength, lastEdgeOff));
+            if (lastEdgeOff <= totalLength + RhinoMath.ZeroTolerance) seamArcs.Add(Math.Min(totalLength, lastEdgeOff));
             return seamArcs;
         }
 
@@ -361,7 +361,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 double wx = Math.Abs(m_cached_bounding_box.Max.X - m_cached_bounding_box.Min.X);
                 double wy = Math.Abs(m_cached_bounding_box.Max.Y - m_cached_bounding_box.Min.Y);
                 double wz = Math.Abs(m_cached_bounding_box.Max.Z - m_cached_bounding_box.Min.Z);
-                const double epsP = 2.3283064365386963E-10;
+                const double epsP = RhinoMath.ZeroTolerance;
 
                 double maxExtentAlongPath = ObjectWidthAlong(wx, wy, wz, m_travel_dir, parameters);
 
@@ -373,12 +373,12 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 if (maxExtentAlongPath <= epsP)
                 {
                     if (parameters.Spacing <= epsP)
-                        parameters.Spacing = spacingIsPercentageMode ? 0.01 : Math.Max(m_curve.GetLength() / 100.0, 1.490116119385E-08);
+                        parameters.Spacing = spacingIsPercentageMode ? 0.01 : Math.Max(m_curve.GetLength() / 100.0, RhinoMath.SqrtEpsilon);
                 }
                 else
                 {
                     double curveLength = m_curve.GetLength();
-                    double epsCurveLen = Math.Max(curveLength / 1000.0, 1.490116119385E-08);
+                    double epsCurveLen = Math.Max(curveLength / 1000.0, RhinoMath.SqrtEpsilon);
 
                     // A step is the width along the path plus the gap; percentage spacing scales
                     // the gap by that width. Example: width 10 with spacing 0.5 gives a step of
@@ -442,7 +442,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                     {
                         double la0 = m_curve.GetLength(new Interval(m_curve.Domain.Min, kinkParams[i0]));
                         double la1 = m_curve.GetLength(new Interval(m_curve.Domain.Min, kinkParams[i0 + 1]));
-                        if (arcStart >= la0 - 2.3283064365386963E-10 && arcStart <= la1 + 2.3283064365386963E-10)
+                        if (arcStart >= la0 - RhinoMath.ZeroTolerance && arcStart <= la1 + RhinoMath.ZeroTolerance)
                         {
                             globalArcStart = la0;
                             globalArcEnd = la1;
@@ -469,7 +469,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
                     if (repeatPerSegment)
                     {
-                        double globalLen = Math.Max(globalArcEnd - globalArcStart, 2.3283064365386963E-10);
+                        double globalLen = Math.Max(globalArcEnd - globalArcStart, RhinoMath.ZeroTolerance);
                         // Example: a start segment spanning 100 to 200 with a request over 120 to
                         // 170 gives fractions 0.2 and 0.7, so a segment spanning 300 to 350 uses
                         // 310 to 335.
@@ -504,7 +504,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                     double normalizedStartLoc = Math.Min(parameters.StartLocation, parameters.EndLocation);
                     for (int si = 0; si < numSegments; si++)
                     {
-                        if (normalizedStartLoc >= kinkParams[si] - 2.3283064365386963E-10 && normalizedStartLoc < kinkParams[si + 1] - 2.3283064365386963E-10)
+                        if (normalizedStartLoc >= kinkParams[si] - RhinoMath.ZeroTolerance && normalizedStartLoc < kinkParams[si + 1] - RhinoMath.ZeroTolerance)
                         {
                             anchorSeg = si;
                             break;
@@ -521,7 +521,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 if (parameters.CenterObjectsOnEnds && m_curve.IsClosed)
                 {
                     Interval walkDomain = m_curve.Domain;
-                    const double walkEps = 2.3283064365386963E-10;
+                    const double walkEps = RhinoMath.ZeroTolerance;
                     bool walking =
                         (Math.Abs(parameters.StartLocation - walkDomain.Min) <= walkEps
                             && Math.Abs(parameters.EndLocation - walkDomain.Max) <= walkEps)
@@ -532,13 +532,13 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 }
 
                 int[] segedArr0 = null;
-                if (parameters.ObjectCount > 0 && totalArrayedLength > 2.3283064365386963E-10)
+                if (parameters.ObjectCount > 0 && totalArrayedLength > RhinoMath.ZeroTolerance)
                 {
                     int iterations0 = 0;
                     int maxIter = 16;
                     int workKount0 = parameters.ObjectCount + anchorOverhang;
                     int prevKount0 = -1;
-                    double seg = 1.490116119385E-08;
+                    double seg = RhinoMath.SqrtEpsilon;
 
                     // Centred ends at a shared junction put two members on the same point and one
                     // is dropped, so the count grows by one per such junction and is redistributed
@@ -733,7 +733,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
             if (!parameters.CenterObjectsOnEnds) return;
 
             Interval d = m_curve.Domain;
-            const double eps = 2.3283064365386963E-10;
+            const double eps = RhinoMath.ZeroTolerance;
             bool walksWholeDomain =
                 (Math.Abs(parameters.StartLocation - d.Min) <= eps
                     && Math.Abs(parameters.EndLocation - d.Max) <= eps)
@@ -758,16 +758,16 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
                 // The midpoint is clamped inside (0, 1) so that neither half of the ramp has zero
                 // width.
-                double mid_t = Math.Max(2.3283064365386963E-10, Math.Min(1 - 2.3283064365386963E-10, p.MidPosition));
+                double mid_t = Math.Max(RhinoMath.ZeroTolerance, Math.Min(1 - RhinoMath.ZeroTolerance, p.MidPosition));
 
                 if (t <= mid_t)
                 {
-                    double u = (mid_t <= 2.3283064365386963E-10) ? 0.0 : (t / mid_t);
+                    double u = (mid_t <= RhinoMath.ZeroTolerance) ? 0.0 : (t / mid_t);
                     return Lerp1D(start, mid, u);
                 }
 
                 double range = 1.0 - mid_t;
-                double u2 = (range <= 2.3283064365386963E-10) ? 1.0 : ((t - mid_t) / range);
+                double u2 = (range <= RhinoMath.ZeroTolerance) ? 1.0 : ((t - mid_t) / range);
                 return Lerp1D(mid, end, u2);
             }
 
@@ -896,13 +896,13 @@ namespace Commands.Commands.ArrayCurveAdvanced
             double roll = parameters.UseRotationSpacing ? parameters.RollDegrees : 0.0;
 
             Transform spin = Transform.Identity;
-            if (Math.Abs(rot) > 2.3283064365386963E-10)
+            if (Math.Abs(rot) > RhinoMath.ZeroTolerance)
                 spin = Transform.Rotation(RhinoMath.ToRadians(rot), Vector3d.ZAxis, Point3d.Origin) * spin;
             Vector3d yAxisNow = spin * Vector3d.YAxis;
-            if (Math.Abs(pitch) > 2.3283064365386963E-10)
+            if (Math.Abs(pitch) > RhinoMath.ZeroTolerance)
                 spin = Transform.Rotation(RhinoMath.ToRadians(pitch), yAxisNow, Point3d.Origin) * spin;
             Vector3d xAxisNow = spin * Vector3d.XAxis;
-            if (Math.Abs(roll) > 2.3283064365386963E-10)
+            if (Math.Abs(roll) > RhinoMath.ZeroTolerance)
                 spin = Transform.Rotation(RhinoMath.ToRadians(roll), xAxisNow, Point3d.Origin) * spin;
 
             Vector3d localX = Vector3d.XAxis; localX.Transform(spin);
@@ -968,9 +968,9 @@ namespace Commands.Commands.ArrayCurveAdvanced
                         // An orientation object sampled at the exact curve ends is probed 1% of
                         // the domain inward, where the normal is taken instead.
                         double sampleEps = curve.Domain.Length * 0.01;
-                        if (Math.Abs(t - curve.Domain.Min) < 2.3283064365386963E-10)
+                        if (Math.Abs(t - curve.Domain.Min) < RhinoMath.ZeroTolerance)
                             samplePt = curve.PointAt(t + sampleEps);
-                        else if (Math.Abs(t - curve.Domain.Max) < 2.3283064365386963E-10)
+                        else if (Math.Abs(t - curve.Domain.Max) < RhinoMath.ZeroTolerance)
                             samplePt = curve.PointAt(t - sampleEps);
 
                         targetZForOrientation = SampleGeometryNormal(samplePt, parameters.FlipOrientation);
@@ -999,12 +999,12 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 parameters.OrientationMode != ArrayCurveOrientationMode.Stairlike &&
                 parameters.OrientationMode != ArrayCurveOrientationMode.BetweenExisting)
             {
-                if (finalPlane.ZAxis.IsParallelTo(targetZForOrientation, 2.3283064365386963E-10) != 1)
+                if (finalPlane.ZAxis.IsParallelTo(targetZForOrientation, RhinoMath.ZeroTolerance) != 1)
                 {
                     Vector3d rotationAxis = Vector3d.CrossProduct(finalPlane.ZAxis, targetZForOrientation);
                     // For anti-parallel vectors the cross product vanishes, so a half turn about X
                     // is used instead.
-                    if (rotationAxis.IsValid && rotationAxis.Length > 2.3283064365386963E-10)
+                    if (rotationAxis.IsValid && rotationAxis.Length > RhinoMath.ZeroTolerance)
                     {
                         double rotAngle = Vector3d.VectorAngle(finalPlane.ZAxis, targetZForOrientation);
                         finalPlane.Rotate(rotAngle, rotationAxis, finalPlane.Origin);
@@ -1078,11 +1078,11 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
             // User rotations are applied after the orientation step, in turn, pitch and roll
             // order, each about the frame's current axes.
-            if (Math.Abs(parameters.RotationDegrees) > 2.3283064365386963E-10)
+            if (Math.Abs(parameters.RotationDegrees) > RhinoMath.ZeroTolerance)
                 finalPlane.Rotate(RhinoMath.ToRadians(parameters.RotationDegrees), finalPlane.ZAxis);
-            if (Math.Abs(parameters.PitchDegrees) > 2.3283064365386963E-10)
+            if (Math.Abs(parameters.PitchDegrees) > RhinoMath.ZeroTolerance)
                 finalPlane.Rotate(RhinoMath.ToRadians(parameters.PitchDegrees), finalPlane.YAxis);
-            if (Math.Abs(parameters.RollDegrees) > 2.3283064365386963E-10)
+            if (Math.Abs(parameters.RollDegrees) > RhinoMath.ZeroTolerance)
                 finalPlane.Rotate(RhinoMath.ToRadians(parameters.RollDegrees), finalPlane.XAxis);
 
             // Maps world XY onto the final frame, so geometry drawn about the origin lands at the
@@ -1271,7 +1271,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
             double widthY = Math.Abs(bb.Max.Y - bb.Min.Y);
             // A flat Y extent falls back to 1 so that the cached value is never zero.
-            m_cached_native_max = (widthY <= 2.3283064365386963E-10) ? 1.0 : widthY;
+            m_cached_native_max = (widthY <= RhinoMath.ZeroTolerance) ? 1.0 : widthY;
             m_cached_bounding_box = bb;
         }
 
@@ -1403,9 +1403,9 @@ namespace Commands.Commands.ArrayCurveAdvanced
                     {
                         // Lookups at the exact curve ends can fail by rounding, so those ends snap
                         // to the domain limits.
-                        if (i == 0 && Math.Abs(arcs[i]) < 1.490116119385E-08)
+                        if (i == 0 && Math.Abs(arcs[i]) < RhinoMath.SqrtEpsilon)
                             curveT = m_curve.Domain.Min;
-                        else if (i == count - 1 && Math.Abs(arcs[i] - m_curve.GetLength()) < 1.490116119385E-08)
+                        else if (i == count - 1 && Math.Abs(arcs[i] - m_curve.GetLength()) < RhinoMath.SqrtEpsilon)
                             curveT = m_curve.Domain.Max;
                         else
                             continue;
@@ -1452,7 +1452,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                                 || IsDegenerateWidth(trialWidths[i], trialSx[i], trialSy[i], trialSz[i], ref ctx);
                             double step = trialWidths[i - 1] * 0.5 + StrictGap(parameters, trialWidths[i - 1], trialWidths[i], degenerate) + trialWidths[i] * 0.5;
                             // A non-positive step would stack members, so the search stops there.
-                            if (step <= 2.3283064365386963E-10) { fits = false; break; }
+                            if (step <= RhinoMath.ZeroTolerance) { fits = false; break; }
                             run += step;
                             if (run > segmentLen + endTolerance) { fits = false; break; }
                         }
@@ -1794,7 +1794,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
             if (candidate < floor) candidate = floor;
             // Spacing is written back only when it differs from the original, so a tiny recomputed
             // drift leaves parameters unchanged.
-            if (RhinoMath.IsValidDouble(candidate) && Math.Abs(candidate - originalSpacing) > 1.490116119385E-08)
+            if (RhinoMath.IsValidDouble(candidate) && Math.Abs(candidate - originalSpacing) > RhinoMath.SqrtEpsilon)
                 parameters.Spacing = candidate;
         }
 
@@ -1821,7 +1821,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 {
                     double floor = -widths[i - 1] * 0.99;
                     if (degenerate && floor < 0.0) floor = 0.0;
-                    double ratio = floor / Math.Max(widths[i - 1], 2.3283064365386963E-10);
+                    double ratio = floor / Math.Max(widths[i - 1], RhinoMath.ZeroTolerance);
                     if (ratio > ratioFloor) ratioFloor = ratio;
                     widthTotal += widths[i - 1];
                 }
@@ -1842,7 +1842,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
             // Example: absolute mode, available 100, occupied 80, five members: the spacing
             // becomes 20 / 4 = 5.
             if (percentage)
-                ApplySpacingCandidate(parameters, widthTotal > 2.3283064365386963E-10 ? room / widthTotal : 0.0, ratioFloor, originalSpacing);
+                ApplySpacingCandidate(parameters, widthTotal > RhinoMath.ZeroTolerance ? room / widthTotal : 0.0, ratioFloor, originalSpacing);
             else
                 ApplySpacingCandidate(parameters, room / (widths.Length - 1), absFloor, originalSpacing);
         }
@@ -1872,7 +1872,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
                 if (percentage)
                 {
-                    double meanWidth = Math.Max(0.5 * (widths[i] + widths[i + 1]), 2.3283064365386963E-10);
+                    double meanWidth = Math.Max(0.5 * (widths[i] + widths[i + 1]), RhinoMath.ZeroTolerance);
                     double floor = -0.5 * (widths[i] + widths[i + 1]) * 0.99;
                     if (degenerate && floor < 0.0) floor = 0.0;
                     double ratio = floor / meanWidth;
@@ -1889,7 +1889,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
             }
 
             if (percentage)
-                ApplySpacingCandidate(parameters, widthTotal > 2.3283064365386963E-10 ? gapTotal / widthTotal : parameters.Spacing, ratioFloor, originalSpacing);
+                ApplySpacingCandidate(parameters, widthTotal > RhinoMath.ZeroTolerance ? gapTotal / widthTotal : parameters.Spacing, ratioFloor, originalSpacing);
             else
                 ApplySpacingCandidate(parameters, gapTotal / pairs, absFloor, originalSpacing);
         }
@@ -1932,13 +1932,13 @@ namespace Commands.Commands.ArrayCurveAdvanced
             double roll = ctx.parameters.UseRotationSpacing ? ctx.parameters.RollDegrees : 0.0;
 
             Transform spin = Transform.Identity;
-            if (Math.Abs(rot) > 2.3283064365386963E-10)
+            if (Math.Abs(rot) > RhinoMath.ZeroTolerance)
                 spin = Transform.Rotation(RhinoMath.ToRadians(rot), Vector3d.ZAxis, Point3d.Origin) * spin;
             Vector3d yAxisNow = spin * Vector3d.YAxis;
-            if (Math.Abs(pitch) > 2.3283064365386963E-10)
+            if (Math.Abs(pitch) > RhinoMath.ZeroTolerance)
                 spin = Transform.Rotation(RhinoMath.ToRadians(pitch), yAxisNow, Point3d.Origin) * spin;
             Vector3d xAxisNow = spin * Vector3d.XAxis;
-            if (Math.Abs(roll) > 2.3283064365386963E-10)
+            if (Math.Abs(roll) > RhinoMath.ZeroTolerance)
                 spin = Transform.Rotation(RhinoMath.ToRadians(roll), xAxisNow, Point3d.Origin) * spin;
 
             Vector3d localX = Vector3d.XAxis; localX.Transform(spin);
@@ -2029,7 +2029,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 // Global interpolation rescales the ramp position to the whole requested range, so
                 // scale runs continuously across segments.
                 double curArc = ctx.reversed_request ? (ctx.arcEnd - t * ctx.segmentLen) : (ctx.arcStart + t * ctx.segmentLen);
-                double globalLen = Math.Max(ctx.globalArcEnd - ctx.globalArcStart, 2.3283064365386963E-10);
+                double globalLen = Math.Max(ctx.globalArcEnd - ctx.globalArcStart, RhinoMath.ZeroTolerance);
                 double v = (curArc - ctx.globalArcStart) / globalLen;
                 if (v < 0.0) v = 0.0;
                 else if (v > 1.0) v = 1.0;
@@ -2102,13 +2102,13 @@ namespace Commands.Commands.ArrayCurveAdvanced
             double roll = ctx.parameters.UseRotationSpacing ? ctx.parameters.RollDegrees : 0.0;
 
             Transform spin = Transform.Identity;
-            if (Math.Abs(rot) > 2.3283064365386963E-10)
+            if (Math.Abs(rot) > RhinoMath.ZeroTolerance)
                 spin = Transform.Rotation(RhinoMath.ToRadians(rot), Vector3d.ZAxis, Point3d.Origin) * spin;
             Vector3d yAxisNow = spin * Vector3d.YAxis;
-            if (Math.Abs(pitch) > 2.3283064365386963E-10)
+            if (Math.Abs(pitch) > RhinoMath.ZeroTolerance)
                 spin = Transform.Rotation(RhinoMath.ToRadians(pitch), yAxisNow, Point3d.Origin) * spin;
             Vector3d xAxisNow = spin * Vector3d.XAxis;
-            if (Math.Abs(roll) > 2.3283064365386963E-10)
+            if (Math.Abs(roll) > RhinoMath.ZeroTolerance)
                 spin = Transform.Rotation(RhinoMath.ToRadians(roll), xAxisNow, Point3d.Origin) * spin;
 
             Vector3d localX = Vector3d.XAxis; localX.Transform(spin);
@@ -2190,7 +2190,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
             if (ctx.useGlobalInterpolation)
             {
                 double curArc = ctx.reversed_request ? (ctx.arcEnd - t * ctx.segmentLen) : (ctx.arcStart + t * ctx.segmentLen);
-                double globalLen = Math.Max(ctx.globalArcEnd - ctx.globalArcStart, 2.3283064365386963E-10);
+                double globalLen = Math.Max(ctx.globalArcEnd - ctx.globalArcStart, RhinoMath.ZeroTolerance);
                 double v = (curArc - ctx.globalArcStart) / globalLen;
                 if (v < 0.0) v = 0.0;
                 else if (v > 1.0) v = 1.0;
@@ -2255,11 +2255,11 @@ namespace Commands.Commands.ArrayCurveAdvanced
             Transform transform_rotation = Transform.Identity;
             // Roll, then pitch, then turn, all about world axes, matching the frame rotation order
             // in CalculatePlacementTransform.
-            if (Math.Abs(parameters.RollDegrees) > 2.3283064365386963E-10)
+            if (Math.Abs(parameters.RollDegrees) > RhinoMath.ZeroTolerance)
                 transform_rotation = Transform.Rotation(RhinoMath.ToRadians(parameters.RollDegrees), Vector3d.XAxis, Point3d.Origin) * transform_rotation;
-            if (Math.Abs(parameters.PitchDegrees) > 2.3283064365386963E-10)
+            if (Math.Abs(parameters.PitchDegrees) > RhinoMath.ZeroTolerance)
                 transform_rotation = Transform.Rotation(RhinoMath.ToRadians(parameters.PitchDegrees), Vector3d.YAxis, Point3d.Origin) * transform_rotation;
-            if (Math.Abs(parameters.RotationDegrees) > 2.3283064365386963E-10)
+            if (Math.Abs(parameters.RotationDegrees) > RhinoMath.ZeroTolerance)
                 transform_rotation = Transform.Rotation(RhinoMath.ToRadians(parameters.RotationDegrees), Vector3d.ZAxis, Point3d.Origin) * transform_rotation;
 
             Point3d minPt = m_cached_bounding_box.Min;
@@ -2332,9 +2332,9 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
             Vector3d correct_vec_shift = vec_shift + correct_shift;
             // A shift within tolerance of zero returns the identity exactly.
-            if (Math.Abs(correct_vec_shift.X) <= 2.3283064365386963E-10 &&
-                Math.Abs(correct_vec_shift.Y) <= 2.3283064365386963E-10 &&
-                Math.Abs(correct_vec_shift.Z) <= 2.3283064365386963E-10)
+            if (Math.Abs(correct_vec_shift.X) <= RhinoMath.ZeroTolerance &&
+                Math.Abs(correct_vec_shift.Y) <= RhinoMath.ZeroTolerance &&
+                Math.Abs(correct_vec_shift.Z) <= RhinoMath.ZeroTolerance)
             {
                 return Transform.Identity;
             }
