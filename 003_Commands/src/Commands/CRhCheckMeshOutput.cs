@@ -94,7 +94,7 @@ namespace Commands.Commands
     /// <summary>
     /// Kept on this class only, so it is never passed into MeshCheckParameters by any code here.
     /// </summary>
-    public double DistanceToCheck { get; set; } = 2.3283064365386963e-10;
+    public double DistanceToCheck { get; set; } = RhinoMath.ZeroTolerance;
     /// <summary>
     /// The counts only read the wrapped parameters, so they hold whatever the last check left there
     /// and cannot be set here.

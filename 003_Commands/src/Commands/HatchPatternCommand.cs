@@ -907,7 +907,7 @@ namespace Commands.Commands
         {
           // Growth stops once the target passes 8 times the base domain. Each step adds half the
           // base and rebuilds the whole list.
-          if (_target_domain > _max_domain * 8) return false;
+          if (_target_domain > _max_domain * MaxDomainMult) return false;
           _target_domain = _target_domain + _max_domain * 0.5;
           CalculateSafeAngles();
           return true;

@@ -1216,7 +1216,7 @@ namespace Commands.Commands
       private static bool IsDrawableTransform(Transform t)
       {
         // Transforms with a near-zero determinant collapse geometry and are not drawn.
-        return t.IsValid && Math.Abs(t.Determinant) > 2.3283064365386963e-10;
+        return t.IsValid && Math.Abs(t.Determinant) > RhinoMath.ZeroTolerance;
       }
 
       public void OnDraw(DrawEventArgs args) { Draw(args.RhinoDoc, args.Display); }

@@ -144,7 +144,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
       System.Drawing.Color color_z = m_palette.WAxisColor;
       // The threshold is the larger of the two constants, so a box extent must exceed 0.001 for
       // its axis to get a size grip; the tiny constant only matters if minEps is lowered below it.
-      const double tiny = 2.3283064365386963e-10;
+      const double tiny = RhinoMath.ZeroTolerance;
       const double minEps = 0.001;
       double safeEps = Math.Max(tiny, minEps);
       bool hasBoxX = m_box_x > safeEps;
@@ -189,7 +189,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
               false,
               color_x,
               () => XStartSize,
-              v => XStartSize = Math.Abs(v - m_min_value) <= 2.3283064365386963e-10 ? 1.0 : v,
+              v => XStartSize = Math.Abs(v - m_min_value) <= RhinoMath.ZeroTolerance ? 1.0 : v,
               () => GripTransforms != null && GripTransforms.Count > 0 ? GripTransforms[0] : Transform.Identity,
               ArrayCurveAdvancedViewModel.AxisSizeGrip.AxisDirection.MinusX);
             Document.ViewUserInterface.Add(m_start_size_grip_xneg, ArrayCurveAdvancedCommand.Instance.Id);
@@ -211,7 +211,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
               false,
               color_z,
               () => ZStartSize,
-              v => ZStartSize = Math.Abs(v - m_min_value) <= 2.3283064365386963e-10 ? 1.0 : v,
+              v => ZStartSize = Math.Abs(v - m_min_value) <= RhinoMath.ZeroTolerance ? 1.0 : v,
               () => GripTransforms != null && GripTransforms.Count > 0 ? GripTransforms[0] : Transform.Identity,
               ArrayCurveAdvancedViewModel.AxisSizeGrip.AxisDirection.PlusZ);
             Document.ViewUserInterface.Add(m_start_size_grip_zpos, ArrayCurveAdvancedCommand.Instance.Id);
@@ -369,7 +369,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 true,
                 color_x,
                 () => XEndSize,
-                v => XEndSize = Math.Abs(v - m_min_value) <= 2.3283064365386963e-10 ? 1.0 : v,
+                v => XEndSize = Math.Abs(v - m_min_value) <= RhinoMath.ZeroTolerance ? 1.0 : v,
                 () => GripTransforms != null && GripTransforms.Count > 0 ? GripTransforms[GripTransforms.Count - 1] : Transform.Identity,
                 ArrayCurveAdvancedViewModel.AxisSizeGrip.AxisDirection.MinusX);
               Document.ViewUserInterface.Add(m_end_size_grip_xneg, ArrayCurveAdvancedCommand.Instance.Id);
@@ -391,7 +391,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 true,
                 color_z,
                 () => ZEndSize,
-                v => ZEndSize = Math.Abs(v - m_min_value) <= 2.3283064365386963e-10 ? 1.0 : v,
+                v => ZEndSize = Math.Abs(v - m_min_value) <= RhinoMath.ZeroTolerance ? 1.0 : v,
                 () => GripTransforms != null && GripTransforms.Count > 0 ? GripTransforms[GripTransforms.Count - 1] : Transform.Identity,
                 ArrayCurveAdvancedViewModel.AxisSizeGrip.AxisDirection.PlusZ);
               Document.ViewUserInterface.Add(m_end_size_grip_zpos, ArrayCurveAdvancedCommand.Instance.Id);
@@ -556,14 +556,14 @@ namespace Commands.Commands.ArrayCurveAdvanced
       double depth = Math.Abs(bbox.Max.Z - bbox.Min.Z);
       // Extents below the tiny threshold count as zero, so a flat object (for example a planar
       // curve with height 0) gets no grip on that axis in CreateGrips.
-      m_box_x = width < 2.3283064365386963e-10 ? 0.0 : width;
-      m_box_y = height < 2.3283064365386963e-10 ? 0.0 : height;
-      m_box_z = depth < 2.3283064365386963e-10 ? 0.0 : depth;
+      m_box_x = width < RhinoMath.ZeroTolerance ? 0.0 : width;
+      m_box_y = height < RhinoMath.ZeroTolerance ? 0.0 : height;
+      m_box_z = depth < RhinoMath.ZeroTolerance ? 0.0 : depth;
 
       // Width falls back to 1.0 when both X and Y extents are zero, so a Z-only or point-like
       // selection never yields a zero divisor or scale base.
       m_width_xy = Math.Max(m_box_x, m_box_y);
-      if (m_width_xy < 2.3283064365386963e-10)
+      if (m_width_xy < RhinoMath.ZeroTolerance)
         m_width_xy = 1.0;
     }
 

@@ -352,7 +352,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
         /// A value within about 2.3e-10 of m_min_value is replaced with 1.0 instead of being kept.
         /// The same rule applies to every setter for the X and Z start and end sizes.
         /// </summary>
-        private void set_x_start(double v) => XStartSize = Math.Abs(v - m_min_value) <= 2.3283064365386963e-10 ? 1.0 : v;
+        private void set_x_start(double v) => XStartSize = Math.Abs(v - m_min_value) <= RhinoMath.ZeroTolerance ? 1.0 : v;
 
         private double get_x_mid() => XMidSize;
         private void set_x_mid(double v) => XMidSize = v;
@@ -363,11 +363,11 @@ namespace Commands.Commands.ArrayCurveAdvanced
         }
 
         private double get_x_end() => XEndSize;
-        private void set_x_end(double v) => XEndSize = Math.Abs(v - m_min_value) <= 2.3283064365386963e-10 ? 1.0 : v;
+        private void set_x_end(double v) => XEndSize = Math.Abs(v - m_min_value) <= RhinoMath.ZeroTolerance ? 1.0 : v;
 
         // Z 方向
         private double get_z_start() => ZStartSize;
-        private void set_z_start(double v) => ZStartSize = Math.Abs(v - m_min_value) <= 2.3283064365386963e-10 ? 1.0 : v;
+        private void set_z_start(double v) => ZStartSize = Math.Abs(v - m_min_value) <= RhinoMath.ZeroTolerance ? 1.0 : v;
 
         private double get_z_mid() => ZMidSize;
         private void set_z_mid(double v) => ZMidSize = v;
@@ -378,7 +378,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
         }
 
         private double get_z_end() => ZEndSize;
-        private void set_z_end(double v) => ZEndSize = Math.Abs(v - m_min_value) <= 2.3283064365386963e-10 ? 1.0 : v;
+        private void set_z_end(double v) => ZEndSize = Math.Abs(v - m_min_value) <= RhinoMath.ZeroTolerance ? 1.0 : v;
 
         private double get_y_end() => YEndSize;
         private void set_y_end(double v) => YEndSize = v;

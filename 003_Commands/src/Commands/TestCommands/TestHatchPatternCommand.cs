@@ -688,7 +688,7 @@ namespace Commands.Commands.TestCommands
                     // The target grows by half the maximum each time (100, 150, 200, …) and stops
                     // once it passes eight times the maximum. Every step rebuilds the whole angle
                     // list.
-                    if (_target_domain > _max_domain * 8.0)
+                    if (_target_domain > _max_domain * MaxDomainMult)
                         return false;
 
                     _target_domain += _max_domain * 0.5;

@@ -479,7 +479,7 @@ namespace Commands.UI.DocumentProperties
         EnableSectionOptions = HatchPatternSelectedIndex > 0;
 
         // Selection hatches contain random index integers in the combo box
-        EnableBackFillControls = SelectedHatchItem?.HatchPattern?.FillType == HatchPatternFillType.Gradient && SelectedHatchItem.HatchIndex != -2147483647;
+        EnableBackFillControls = SelectedHatchItem?.HatchPattern?.FillType == HatchPatternFillType.Gradient && SelectedHatchItem.HatchIndex != ON_UNSET_INT_INDEX;
 
         if (!same)
           ModifySectionStyle();
@@ -2426,7 +2426,7 @@ namespace Commands.UI.DocumentProperties
         var noneBitmap = HatchGrid.GetNoneBitmap(new Size(120, 120));
 
         // Row 0 is always the placeholder, with the unset index as its hatch index.
-        HatchCollection.Add(new HatchItem { GeneratePreview = true, Name = m_no_hatch_pattern, Image = noneBitmap, HatchIndex = -2147483647 });
+        HatchCollection.Add(new HatchItem { GeneratePreview = true, Name = m_no_hatch_pattern, Image = noneBitmap, HatchIndex = ON_UNSET_INT_INDEX });
 
         // Add default hatches to the hatch table if they dont exist
         AddDefaultHatchesToHatchTable();
