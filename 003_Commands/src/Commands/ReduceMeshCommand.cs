@@ -2125,7 +2125,7 @@ namespace Commands.Commands
         int n = (int)this.m_reduce_to_numeric_up_down.Value;
 
         // Convert the value to a % within the total number of faces of the selected mesh
-        double percent = 100.0 - FractionToPercent((int)n, m_face_count);
+        double percent = 100.0 - FractionToPercent(n, m_face_count);
 
         // Round the value to the nearest integer
         percent = Math.Round(percent);

@@ -117,8 +117,8 @@ namespace Commands.UI.DocumentProperties
       g.FillRectangle(Colors.White, clip);
       g.DrawRectangle(pen_color, rect);
 
-      int margin = Convert.ToInt16((float)(4f * pixel_tile), CultureInfo.InvariantCulture);
-      int min_gap = Convert.ToInt16((float)(1f * pixel_tile), CultureInfo.InvariantCulture);
+      int margin = Convert.ToInt16(4f * pixel_tile, CultureInfo.InvariantCulture);
+      int min_gap = Convert.ToInt16(1f * pixel_tile, CultureInfo.InvariantCulture);
       int max_x = Convert.ToInt16((float)(((float)clip.Width) - margin), CultureInfo.InvariantCulture);
       double ratio = ((float)g.PixelsPerPoint) * 6f;
       int y = (int)(clip.Height) / 2;
@@ -136,7 +136,7 @@ namespace Commands.UI.DocumentProperties
       // solid line.
       if (resCount <= 1)
       {
-        g.DrawLine(new Pen(pen_color, (int)(pixel_tile)), new Point((int)x, (int)y), new Point((int)max_x, (int)y));
+        g.DrawLine(new Pen(pen_color, (int)(pixel_tile)), new Point(x, y), new Point(max_x, y));
         return;
       }
       // The outer pass repeats the pattern until the right margin is reached; the 250 cap stops
@@ -181,7 +181,7 @@ namespace Commands.UI.DocumentProperties
           // Even positions are dashes and odd positions are gaps, so a gap only moves x along.
           if (0 == (arrayPosition % 2))
           {
-            g.DrawLine(new Pen(pen_color, (int)(pixel_tile)), new Point((int)x, (int)y), new Point((int)(x + dash_length), (int)y));
+            g.DrawLine(new Pen(pen_color, (int)(pixel_tile)), new Point(x, y), new Point(x + dash_length, y));
           }
 
           x += dash_length;
