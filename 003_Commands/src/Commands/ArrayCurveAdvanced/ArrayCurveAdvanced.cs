@@ -840,10 +840,10 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 double uniform_sign = (rawUniform >= 0.0) ? 1.0 : -1.0;
                 // Example: extents 4 by 2 by 1 with an X ramp value of 8 give k = 2 and a target
                 // size of 8 by 4 by 2.
-                double __k = uniform_sign * Math.Abs(rawUniform) / ref_extent;
-                double out_sx = widthX * __k;
-                double out_sy = widthY * __k;
-                double out_sz = widthZ * __k;
+                double k = uniform_sign * Math.Abs(rawUniform) / ref_extent;
+                double out_sx = widthX * k;
+                double out_sy = widthY * k;
+                double out_sz = widthZ * k;
 
                 if (Math.Abs(out_sx) < del) out_sx = out_sx < 0.0 ? -del : del;
                 if (Math.Abs(out_sy) < del) out_sy = out_sy < 0.0 ? -del : del;

@@ -403,19 +403,19 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 var bySourceIdx = new Dictionary<int, Rhino.DocObjects.RhinoObject>();
                 foreach (var o in objs)
                 {
-                    var ousud = ArrayCurveAdvancedUserData.TryGet(o);
-                    if (ousud is null) continue;
-                    if (ousud.CommandInstance != ud.CommandInstance) continue;
-                    if (ousud.SourceIndex < 0) continue;
+                    var objectUserData = ArrayCurveAdvancedUserData.TryGet(o);
+                    if (objectUserData is null) continue;
+                    if (objectUserData.CommandInstance != ud.CommandInstance) continue;
+                    if (objectUserData.SourceIndex < 0) continue;
                     // The first object found for each SourceIndex wins. Later duplicates are
                     // ignored.
-                    if (bySourceIdx.ContainsKey(ousud.SourceIndex)) continue;
-                    if (ousud.SourceObjectId == Guid.Empty) continue;
-                    var src = Document.Objects.FindId(ousud.SourceObjectId);
+                    if (bySourceIdx.ContainsKey(objectUserData.SourceIndex)) continue;
+                    if (objectUserData.SourceObjectId == Guid.Empty) continue;
+                    var src = Document.Objects.FindId(objectUserData.SourceObjectId);
                     // Sources deleted from the document are silently dropped, so fewer objects may
                     // be restored than were arrayed.
                     if (src is null) continue;
-                    bySourceIdx[ousud.SourceIndex] = src;
+                    bySourceIdx[objectUserData.SourceIndex] = src;
                 }
                 SelectedRhinoObjects = bySourceIdx.Values.ToArray();
             }

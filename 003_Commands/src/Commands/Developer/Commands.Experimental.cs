@@ -202,7 +202,7 @@ namespace Commands.Commands.Developer
       }
 
       var annotateFonts = Rhino.DocObjects.Font.InstalledFonts()
-          .Where(aoeu => aoeu.FamilyName.Contains("Arial"));
+          .Where(font => font.FamilyName.Contains("Arial"));
       rlog("Rhino:\r\n======");
 
       return Rhino.Commands.Result.Success;

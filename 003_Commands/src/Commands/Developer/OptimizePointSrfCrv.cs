@@ -98,7 +98,7 @@ namespace Commands.Commands.Developer
 
                 // Builds the first (u,v) guess from the surface point closest to the curve
                 // midpoint.
-                autothing(u, v, out var seed);
+                estimateSeed(u, v, out var seed);
                 double[] seed0 = new[] {seed[0], seed[1]};
 
                 Interval[] bounds =
@@ -239,7 +239,7 @@ namespace Commands.Commands.Developer
 
                 // Finds the zero of the line through two trial centres 0 and 2r along the axis;
                 // e.g. distances -1 and 3 give 0.25, so the estimate is 0.5r from P.
-                void autothing(double u, double v, out double[] seed)
+                void estimateSeed(double u, double v, out double[] seed)
                 {
                     Vector3d y = mid - P;
                     y.Unitize();

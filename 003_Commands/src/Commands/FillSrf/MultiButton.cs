@@ -17,11 +17,11 @@ namespace Commands.Commands.FillSrf
         private bool _checkmarkHovering = false; // Track hover state for the checkmark
         public bool HasCheckmark = true;
         /// <summary>
-        /// Label per state, indexed by _ti: 0 idle, 1 hovering, 2 hovering the circle while inputs
+        /// Label per state, indexed by _textIndex: 0 idle, 1 hovering, 2 hovering the circle while inputs
         /// exist. At least three entries are needed once the mouse reaches the circle.
         /// </summary>
         private string[] _text;
-        private int _ti;
+        private int _textIndex;
         /// <summary>
         /// Number of inputs currently picked; the circle only acts as a clear control while this is
         /// above zero.
@@ -75,7 +75,7 @@ namespace Commands.Commands.FillSrf
             MouseEnter += (_, __) =>
             {
                 _hovering = true;
-                _ti = 1;
+                _textIndex = 1;
                 Invalidate();
             };
 
@@ -83,7 +83,7 @@ namespace Commands.Commands.FillSrf
             {
                 _hovering = false;
                 _checkmarkHovering = false;
-                _ti = 0;
+                _textIndex = 0;
                 Invalidate();
             };
 
@@ -93,7 +93,7 @@ namespace Commands.Commands.FillSrf
                 _checkmarkHovering = e.Location.X > (Width - 26);
                 // Label 2 is only shown when there is something to clear; otherwise the circle
                 // area behaves like the rest of the button.
-                _ti = _checkmarkHovering && _counter() > 0 ? 2 : 1;
+                _textIndex = _checkmarkHovering && _counter() > 0 ? 2 : 1;
                 Invalidate(); // Redraw on mouse move to update hover effect
             };
 
@@ -110,11 +110,11 @@ namespace Commands.Commands.FillSrf
                     Invalidate();
                     // The label resets after the repaint is requested, so the repaint reads the
                     // value set here.
-                    _ti = 0;
+                    _textIndex = 0;
                 }
                 else if (_selector())
                 {
-                    _ti = 0;
+                    _textIndex = 0;
                     Invalidate();
                 }
             };
@@ -137,7 +137,7 @@ namespace Commands.Commands.FillSrf
             graphics.DrawPath(pn, gp);
 
             // Calculate the size of the text
-            var sz = graphics.MeasureString(new Font(SystemFont.Default, HostUtils.RunningOnOSX ? 13 : 10), _text[_ti]);
+            var sz = graphics.MeasureString(new Font(SystemFont.Default, HostUtils.RunningOnOSX ? 13 : 10), _text[_textIndex]);
 
             // Draw the text centered within the button, excluding the checkmark 
             var checkmarkAreaWidth = HasCheckmark ? 10 : 0; // Width of checkmark + some padding
@@ -149,7 +149,7 @@ namespace Commands.Commands.FillSrf
             // On non-macOS platforms the label is raised 2 pixels on top of the vertical centring.
             var textY = HostUtils.RunningOnOSX ? (Height - fontHight) / 2f : (Height - fontHight) / 2f -2;
 
-            graphics.DrawText(new Font(SystemFont.Default, HostUtils.RunningOnOSX ? 13 : 10, FontDecoration.None), _textColor, new PointF(textX, textY), _text[_ti]);
+            graphics.DrawText(new Font(SystemFont.Default, HostUtils.RunningOnOSX ? 13 : 10, FontDecoration.None), _textColor, new PointF(textX, textY), _text[_textIndex]);
 
             // Draw the checkmark on the far right
             if (HasCheckmark)

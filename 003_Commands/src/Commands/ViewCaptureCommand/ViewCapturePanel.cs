@@ -56,12 +56,12 @@ namespace Commands.Commands.ViewCaptureCommand
       // with a preset the model supplies the size and these controls only display it.
       lockAspectRatioCheckbox.BindDataContext(c => c.Enabled, (ViewCaptureProperties m) => m.IsCustomResolution);
 
-      var sizelSbl = new Label
+      var sizeLabel = new Label
       {
         Text = LocalizeString("Size", 603),
         VerticalAlignment = VerticalAlignment.Center
       };
-      sizelSbl.BindDataContext(c => c.Enabled, (ViewCaptureProperties m) => m.IsCustomResolution);
+      sizeLabel.BindDataContext(c => c.Enabled, (ViewCaptureProperties m) => m.IsCustomResolution);
 
       // Width and height show whole numbers but accept up to two decimals when typed, which allows
       // fractional sizes in physical units; 0.01 is the smallest size the control accepts.
@@ -201,7 +201,7 @@ namespace Commands.Commands.ViewCaptureCommand
         Rows =
         {
           new TableRow(
-            sizelSbl,
+            sizeLabel,
             new TableLayout
             {
               Spacing = spacing,
