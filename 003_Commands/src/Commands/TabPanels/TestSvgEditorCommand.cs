@@ -35,7 +35,7 @@ namespace Commands.Commands.TabPanels
                 {
                     // The value -1 has no toggle; choosing it opens the editor with the current
                     // flags.
-                    if ((int)setting == (int)-1)
+                    if ((int)setting == -1)
                     {
                         optionDict.Add(get.AddOption(setting.ToString()), setting);
                     }
@@ -97,7 +97,7 @@ namespace Commands.Commands.TabPanels
                     SvgSwitcher.SetSvgEditor(currentEditorFeatures);
 
 
-                    if ((int)feature == (int)-1)
+                    if ((int)feature == -1)
                     {
                         var options = new SvgViewOptions(
                             editorFeatures: currentEditorFeatures,
