@@ -213,9 +213,7 @@ namespace Commands.Commands
 
     public Result AddDisplayLinesToDoc(ObjectAttributes attribs)
     {
-      Result rc = ExtractMeshFacesByDraftAngleViewModel.AddDisplayLinesToDoc(attribs, m_doc, m_hilights, true);
-
-      return rc;
+      return ExtractMeshFacesByDraftAngleViewModel.AddDisplayLinesToDoc(attribs, m_doc, m_hilights, true);
     }
 
     /// <summary>

@@ -1895,9 +1895,7 @@ namespace Commands.Commands.Audit3dmFile
       // For example, a 20-pixel clickable size over a 400000 area gives 400/400000 = 0.001, so a
       // 5000000-byte total makes a threshold of 5000 bytes.
       double minClickableAreaD = minClickableSizeD * minClickableSizeD / minDrawableArea;
-      long threshold = (long)Math.Ceiling((double)containerSizeInBytes * minClickableAreaD);
-
-      return threshold;
+      return (long)Math.Ceiling((double)containerSizeInBytes * minClickableAreaD);
     }
 
     /// <summary>

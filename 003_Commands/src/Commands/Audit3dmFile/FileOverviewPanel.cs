@@ -34,9 +34,7 @@ public class FileOverviewPanel : Panel
 
   public Control Create()
   {
-    var control = DefaultTabs();
-
-    return control;
+    return DefaultTabs();
   }
 
   private TabControl DefaultTabs()

@@ -76,9 +76,7 @@ namespace Commands.Commands.Developer
             var pointAMin = new Point3d(vMin.X - tX, vMin.Y - tY, vMin.Z - tZ);
             var pointBMax = new Point3d(vMax.X + tX, vMax.Y + tY, vMax.Z + tZ);
 
-            BoundingBox bigBox = new BoundingBox(pointAMin, pointBMax);
-
-            return bigBox;
+            return new BoundingBox(pointAMin, pointBMax);
         }
 
         /// <summary>

@@ -220,9 +220,7 @@ namespace Commands.Commands.FillSrf
 			for (var i = 0; i < numInts; i++)
 				Array.Copy(BitConverter.GetBytes(ints[i]), 0, bytes, 4 * i, 4);
 
-			var id = new Guid(bytes);
-
-			return id;
+			return new Guid(bytes);
 		}
 
 		protected override bool ReplayHistory(ReplayHistoryData replayData)

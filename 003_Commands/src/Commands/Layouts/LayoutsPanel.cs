@@ -240,9 +240,7 @@ namespace Commands.Commands.Layouts
       // lifecycle paths.
       Grid = new LayoutTreeGridView(ViewModel);
 
-      TableRow treeGridTableRow = new TableRow(Grid) { ScaleHeight = true };
-
-      return treeGridTableRow;
+      return new TableRow(Grid) { ScaleHeight = true };
     }
 
     /// <summary>
