@@ -126,7 +126,7 @@ namespace Commands.Commands
           {
             var dim_layer_index = UnsafeNativeMethods.RHC_RhGetDimensionLayerIndex(doc.RuntimeSerialNumber);
             // This value marks that no dimension layer is set; the default layer is kept then.
-            if (-2147483647 != dim_layer_index)
+            if (RhinoMath.UnsetIntIndex != dim_layer_index)
               attributes.LayerIndex = dim_layer_index;
           }
           doc.Objects.AddLeader(leader, attributes, history, false);
@@ -216,7 +216,7 @@ namespace Commands.Commands
           if (UnsafeNativeMethods.RHC_RhUseDimensionLayer(doc.RuntimeSerialNumber))
           {
             var dim_layer_index = UnsafeNativeMethods.RHC_RhGetDimensionLayerIndex(doc.RuntimeSerialNumber);
-            if (-2147483647 != dim_layer_index)
+            if (RhinoMath.UnsetIntIndex != dim_layer_index)
               attributes.LayerIndex = dim_layer_index;
           }
           doc.Objects.AddLeader(leader, attributes, history, false);
