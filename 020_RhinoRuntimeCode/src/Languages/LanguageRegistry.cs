@@ -336,16 +336,14 @@ public sealed class LanguageRegistry : LanguageRegistryQuery<LanguageRegistryEnt
     // Only entries created by this class carry a loader. ToHashSet drops repeated entries by the
     // element type's default equality before the array is sized for progress.
     var languages = entryQuery.OfType<LanguageEntry>().ToHashSet().ToArray();
-    var specs = InvokeLoaders(languages, reporter);
-    return specs;
+    return InvokeLoaders(languages, reporter);
   }
 
   private LanguageSpec[] InvokeLoaders(LanguageSpec spec, ILanguageLoadProgressReporter? reporter = null)
   {
     var entryQuery = m_entries.QueryAwaiting(spec);
     var languages = entryQuery.OfType<LanguageEntry>().ToHashSet().ToArray();
-    var specs = InvokeLoaders(languages, reporter);
-    return specs;
+    return InvokeLoaders(languages, reporter);
   }
 
   private LanguageSpec[] InvokeLoaders(IEnumerable<LanguageSpec> specs, ILanguageLoadProgressReporter? reporter = null)
@@ -356,8 +354,7 @@ public sealed class LanguageRegistry : LanguageRegistryQuery<LanguageRegistryEnt
       .SelectMany(spec => m_entries.QueryAwaiting(spec))
       .OfType<LanguageEntry>().ToHashSet().ToArray();
 
-    var loadedSpecs = InvokeLoaders(languages, reporter);
-    return loadedSpecs;
+    return InvokeLoaders(languages, reporter);
   }
 
   private LanguageSpec[] InvokeLoaders(LanguageEntry[] awaitings, ILanguageLoadProgressReporter? reporter = null)

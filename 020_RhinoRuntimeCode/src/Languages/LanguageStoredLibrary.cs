@@ -239,8 +239,7 @@ namespace Rhino.Runtime.Code.Languages
                 }
             }
 
-            var restoredSet = new PackageSpecEntrySet(entrySet);
-            return restoredSet;
+            return new PackageSpecEntrySet(entrySet);
         }
 
         protected IPathResolver CreatePathResolverWithBase(BuildOptions options)

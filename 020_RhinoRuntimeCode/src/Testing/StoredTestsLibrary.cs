@@ -134,9 +134,7 @@ namespace Rhino.Runtime.Code.Testing
             var sPath = new StoredTestGroup(shelf.Path.Uri);
             var sPaths = new List<StoredTestGroup>(Finder.GetTestGroups(shelf.GetPaths()));
             var sCodes = new List<StoredTest>(Finder.GetTestFixtures(shelf.GetCodes()));
-            var sShelf = new StoredTestShelf(sPath, sPaths, sCodes);
-
-            return sShelf;
+            return new StoredTestShelf(sPath, sPaths, sCodes);
         }
     }
 }
