@@ -27,11 +27,11 @@ public abstract class MeasureFilterRange<TMeasurePoint, TMeasureRange> : IMeasur
 	/// </summary>
 	public virtual bool Passes(TMeasurePoint value)
 	{
-		bool flag = Range.Contains(value);
+		bool inRange = Range.Contains(value);
 		if (!Exclude)
 		{
-			return flag;
+			return inRange;
 		}
-		return !flag;
+		return !inRange;
 	}
 }
