@@ -1000,7 +1000,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(storage));
       }
 
-      return TryRestorePackages((ICode) new StorageEntry(storage.Uri), progress);
+      return TryRestorePackages(new StorageEntry(storage.Uri), progress);
     }
 
     /// <summary>
@@ -1013,7 +1013,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(uri));
       }
 
-      return TryRestorePackages((ICode) new StorageEntry(uri), progress);
+      return TryRestorePackages(new StorageEntry(uri), progress);
     }
 
     /// <summary>
@@ -1027,7 +1027,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(text));
       }
 
-      return TryRestorePackages((ICode) new SourceCode(text), progress);
+      return TryRestorePackages(new SourceCode(text), progress);
     }
 
     /// <summary>
@@ -1069,7 +1069,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(storage));
       }
 
-      return RunScript((ICode) new StorageEntry(storage.Uri), context);
+      return RunScript(new StorageEntry(storage.Uri), context);
     }
 
     /// <summary>
@@ -1082,7 +1082,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(uri));
       }
 
-      return RunScript((ICode) new StorageEntry(uri), context);
+      return RunScript(new StorageEntry(uri), context);
     }
 
     /// <summary>
@@ -1095,7 +1095,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(text));
       }
 
-      return RunScript((ICode) new SourceCode(text), context);
+      return RunScript(new SourceCode(text), context);
     }
 
     /// <summary>
@@ -1137,7 +1137,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(storage));
       }
 
-      return RunScript((ICode) new StorageEntry(storage.Uri));
+      return RunScript(new StorageEntry(storage.Uri));
     }
 
     /// <summary>
@@ -1150,7 +1150,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(uri));
       }
 
-      return RunScript((ICode) new StorageEntry(uri));
+      return RunScript(new StorageEntry(uri));
     }
 
     /// <summary>
@@ -1163,7 +1163,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(text));
       }
 
-      return RunScript((ICode) new SourceCode(text));
+      return RunScript(new SourceCode(text));
     }
 
     /// <summary>
@@ -1205,7 +1205,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(storage));
       }
 
-      return RunScriptAsync((ICode) new StorageEntry(storage.Uri), context);
+      return RunScriptAsync(new StorageEntry(storage.Uri), context);
     }
 
     /// <summary>
@@ -1218,7 +1218,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(uri));
       }
 
-      return RunScriptAsync((ICode) new StorageEntry(uri), context);
+      return RunScriptAsync(new StorageEntry(uri), context);
     }
 
     /// <summary>
@@ -1231,7 +1231,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(text));
       }
 
-      return RunScriptAsync((ICode) new SourceCode(text), context);
+      return RunScriptAsync(new SourceCode(text), context);
     }
 
     /// <summary>
@@ -1273,7 +1273,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(storage));
       }
 
-      return RunScriptAsync((ICode) new StorageEntry(storage.Uri));
+      return RunScriptAsync(new StorageEntry(storage.Uri));
     }
 
     /// <summary>
@@ -1286,7 +1286,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(uri));
       }
 
-      return RunScriptAsync((ICode) new StorageEntry(uri));
+      return RunScriptAsync(new StorageEntry(uri));
     }
 
     /// <summary>
@@ -1299,7 +1299,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(text));
       }
 
-      return RunScriptAsync((ICode) new SourceCode(text));
+      return RunScriptAsync(new SourceCode(text));
     }
 
     /// <summary>
@@ -1359,7 +1359,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(storage));
       }
 
-      return RunScriptAsyncMaybe((ICode) new StorageEntry(storage.Uri), context);
+      return RunScriptAsyncMaybe(new StorageEntry(storage.Uri), context);
     }
 
     /// <summary>
@@ -1372,7 +1372,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(uri));
       }
 
-      return RunScriptAsyncMaybe((ICode) new StorageEntry(uri), context);
+      return RunScriptAsyncMaybe(new StorageEntry(uri), context);
     }
 
     /// <summary>
@@ -1385,7 +1385,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(text));
       }
 
-      return RunScriptAsyncMaybe((ICode) new SourceCode(text), context);
+      return RunScriptAsyncMaybe(new SourceCode(text), context);
     }
 
     /// <summary>
@@ -1443,7 +1443,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(storage));
       }
 
-      return RunScriptAsyncMaybe((ICode) new StorageEntry(storage.Uri));
+      return RunScriptAsyncMaybe(new StorageEntry(storage.Uri));
     }
 
     /// <summary>
@@ -1456,7 +1456,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(uri));
       }
 
-      return RunScriptAsyncMaybe((ICode) new StorageEntry(uri));
+      return RunScriptAsyncMaybe(new StorageEntry(uri));
     }
 
     /// <summary>
@@ -1469,7 +1469,7 @@ namespace Rhino.Runtime.Code
         throw new ArgumentNullException(nameof(text));
       }
 
-      return RunScriptAsyncMaybe((ICode) new SourceCode(text));
+      return RunScriptAsyncMaybe(new SourceCode(text));
     }
 
     #endregion

@@ -22,7 +22,7 @@ namespace Rhino.Runtime.Code.Execution
     protected const BindingFlags INSTANCE_PRIVATE = BindingFlags.Instance | BindingFlags.NonPublic;
 
     protected const ExecSlotAccess STATIC_PUBLIC_ACCESS = ExecSlotAccess.Static;
-    protected const ExecSlotAccess STATIC_PRIVATE_ACCESS = (ExecSlotAccess)(ExecSlotAccess.Static | ExecSlotAccess.Private);
+    protected const ExecSlotAccess STATIC_PRIVATE_ACCESS = ExecSlotAccess.Static | ExecSlotAccess.Private;
     protected const ExecSlotAccess INSTANCE_PUBLIC_ACCESS = ExecSlotAccess.Default;
     protected const ExecSlotAccess INSTANCE_PRIVATE_ACCESS = ExecSlotAccess.Private;
 

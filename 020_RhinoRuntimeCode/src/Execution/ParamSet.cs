@@ -75,7 +75,7 @@ namespace Rhino.Runtime.Code.Execution
         }
         bool IParamSet.TryGet(string name, out Param param)
         {
-            TParam p; if (TryGet(name, out p)) { param = (Param)p; return true; }
+            TParam p; if (TryGet(name, out p)) { param = p; return true; }
             param = null; return false;
         }
         public bool TryGet(string name, out TParam param)

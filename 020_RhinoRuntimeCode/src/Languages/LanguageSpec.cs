@@ -43,9 +43,9 @@ namespace Rhino.Runtime.Code.Languages
     {
       // Out parameters must be assigned before any return, so all three start as null; on a failed
       // parse parsedSpec stays null.
-      parsedSpec = (LanguageSpec)null;
-      RegistrySpec.SpecTaxonomy taxonomy = (RegistrySpec.SpecTaxonomy)null;
-      RegistryVersionedSpec.SpecVersion version = (RegistryVersionedSpec.SpecVersion)null;
+      parsedSpec = null;
+      RegistrySpec.SpecTaxonomy taxonomy = null;
+      RegistryVersionedSpec.SpecVersion version = null;
       // Taxonomy and version are parsed together from one "taxonomy:version" string, so no partial
       // spec is built if either part fails.
       if (!RegistryVersionedSpec.TryParse(spec, out taxonomy, out version))
@@ -148,7 +148,7 @@ namespace Rhino.Runtime.Code.Languages
     /// <summary>Create a copy of a spec.</summary>
     /// <param name="spec">The spec to copy</param>
     public LanguageSpec(LanguageSpec spec)
-      : base(((RegistryVersionedSpec) spec).Taxon, ((RegistryVersionedSpec) spec).Version)
+      : base(spec.Taxon, spec.Version)
     {
     }
 

@@ -60,7 +60,7 @@ namespace Rhino.Runtime.Code.Languages
     public MultiLanguageSpec(MultiLanguageSpecCondition condition, params LanguageSpec[] specs)
       : base(LanguageSpec.Any)
     {
-      m_specs = new HashSet<LanguageSpec>((IEnumerable<LanguageSpec>) specs);
+      m_specs = new HashSet<LanguageSpec>(specs);
       Condition = condition;
     }
 
@@ -90,7 +90,7 @@ namespace Rhino.Runtime.Code.Languages
       if (!(other is LanguageSpec spec))
         return false;
       // With an empty set, All returns true for every language spec, while Any returns false.
-      return this.Condition == MultiLanguageSpecCondition.All ? m_specs.All<LanguageSpec>((Func<LanguageSpec, bool>) (s => s.Matches((RegistrySpec) spec))) : m_specs.Any<LanguageSpec>((Func<LanguageSpec, bool>) (s => s.Matches((RegistrySpec) spec)));
+      return this.Condition == MultiLanguageSpecCondition.All ? m_specs.All<LanguageSpec>(s => s.Matches((RegistrySpec) spec)) : m_specs.Any<LanguageSpec>(s => s.Matches((RegistrySpec) spec));
     }
 
     /// <summary>Converts this multi-language spec instance to a <c>string</c>.</summary>
@@ -101,7 +101,7 @@ namespace Rhino.Runtime.Code.Languages
     {
       // Each spec is joined with "|", so an empty set gives an empty string. The order follows set
       // enumeration.
-      return string.Join("|", m_specs.Select<LanguageSpec, string>((Func<LanguageSpec, string>) (s => s.ToString())));
+      return string.Join("|", m_specs.Select<LanguageSpec, string>(s => s.ToString()));
     }
 
     public override void Read(IReader reader)
@@ -114,7 +114,7 @@ namespace Rhino.Runtime.Code.Languages
     public override void Write(IWriter writer)
     {
       // The "languages" key must stay the same as the one Read uses.
-      writer.WriteArray<LanguageSpec>("languages", (IEnumerable<LanguageSpec>) m_specs);
+      writer.WriteArray<LanguageSpec>("languages", m_specs);
     }
   }
 }

@@ -416,19 +416,19 @@ namespace Rhino.Runtime.Code.Projects
     /// The explicit cast is checked at run time and throws InvalidCastException if the shelf does
     /// not implement the requested interface.
     /// </summary>
-    ILibraryShelf<ILibraryPath, ProjectCode> ILibrary<ProjectCode>.Traverse() => (ILibraryShelf<ILibraryPath, ProjectCode>)Traverse();
+    ILibraryShelf<ILibraryPath, ProjectCode> ILibrary<ProjectCode>.Traverse() => Traverse();
     ILibraryShelf<ProjectPath, ProjectCode> ILibrary<ProjectPath, ProjectCode>.Traverse() => Traverse();
     IProjectShelf ILibrary<IProjectShelf, ProjectPath, ProjectCode>.Traverse() => Traverse();
 
-    ILibraryShelf<ILibraryPath, ProjectCode> ILibrary<ProjectCode>.Traverse(ILibraryFilter filter) => (ILibraryShelf<ILibraryPath, ProjectCode>)Traverse(filter);
+    ILibraryShelf<ILibraryPath, ProjectCode> ILibrary<ProjectCode>.Traverse(ILibraryFilter filter) => Traverse(filter);
     ILibraryShelf<ProjectPath, ProjectCode> ILibrary<ProjectPath, ProjectCode>.Traverse(ILibraryFilter filter) => Traverse(filter);
     IProjectShelf ILibrary<IProjectShelf, ProjectPath, ProjectCode>.Traverse(ILibraryFilter filter) => Traverse(filter);
 
-    ILibraryShelf<ILibraryPath, ProjectCode> ILibrary<ProjectCode>.Traverse(ILibraryPath path) => (ILibraryShelf<ILibraryPath, ProjectCode>)TraverseGeneric(path);
+    ILibraryShelf<ILibraryPath, ProjectCode> ILibrary<ProjectCode>.Traverse(ILibraryPath path) => TraverseGeneric(path);
     ILibraryShelf<ProjectPath, ProjectCode> ILibrary<ProjectPath, ProjectCode>.Traverse(ILibraryPath path) => TraverseGeneric(path);
     IProjectShelf ILibrary<IProjectShelf, ProjectPath, ProjectCode>.Traverse(ILibraryPath path) => TraverseGeneric(path);
 
-    ILibraryShelf<ILibraryPath, ProjectCode> ILibrary<ProjectCode>.Traverse(ILibraryPath path, ILibraryFilter filter) => (ILibraryShelf<ILibraryPath, ProjectCode>)TraverseGeneric(path, filter);
+    ILibraryShelf<ILibraryPath, ProjectCode> ILibrary<ProjectCode>.Traverse(ILibraryPath path, ILibraryFilter filter) => TraverseGeneric(path, filter);
     ILibraryShelf<ProjectPath, ProjectCode> ILibrary<ProjectPath, ProjectCode>.Traverse(ILibraryPath path, ILibraryFilter filter) => TraverseGeneric(path, filter);
     IProjectShelf ILibrary<IProjectShelf, ProjectPath, ProjectCode>.Traverse(ILibraryPath path, ILibraryFilter filter) => TraverseGeneric(path, filter);
 

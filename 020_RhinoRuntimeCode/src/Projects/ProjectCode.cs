@@ -143,7 +143,7 @@ namespace Rhino.Runtime.Code.Projects
     {
       // When projectUri is relative this same instance is returned, not a clone. Callers must not
       // mutate the result in that case.
-      var codeRef = (ProjectCode)this;
+      var codeRef = this;
 
       if (projectUri.IsAbsoluteUri)
       {
@@ -158,7 +158,7 @@ namespace Rhino.Runtime.Code.Projects
 
     public ProjectCode ToAbsoluteCode(Uri projectUri)
     {
-      var codeRef = (ProjectCode)this;
+      var codeRef = this;
 
       if (projectUri.IsAbsoluteUri)
       {

@@ -45,7 +45,7 @@ namespace Rhino.Runtime.Code.Projects
       // handed to the caller, so overrides of CreateProject() decide the project type this
       // overload loads into.
       var result = CreateProject();
-      ((IStorable)result).Load(storage);
+      result.Load(storage);
       // If Load throws, the exception propagates and no project is returned. A caller either gets
       // a loaded project or an exception.
       return result;

@@ -29,9 +29,9 @@ namespace Rhino.Runtime.Code.Projects
     /// <summary>
     /// Both interface views forward to the same typed members, so they return the same data.
     /// </summary>
-    ProjectPath IProjectShelf.Path => (ProjectPath)Path;
+    ProjectPath IProjectShelf.Path => Path;
     
-    ProjectPath ILibraryShelf<ProjectPath, ProjectCode>.Path => (ProjectPath)Path;
+    ProjectPath ILibraryShelf<ProjectPath, ProjectCode>.Path => Path;
 
     IEnumerable<ProjectCode> IProjectShelf.GetCodes()
     {

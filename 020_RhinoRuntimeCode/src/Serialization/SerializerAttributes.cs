@@ -53,7 +53,7 @@ namespace Rhino.Runtime.Code.Serialization
         return;
       }
       else if (inst is IDataSerializer<TSerializable> instSerializer &&
-               ((IDataSerializer)instSerializer).TryWrite(writer, data))
+               instSerializer.TryWrite(writer, data))
       {
         return;
       }

@@ -286,7 +286,7 @@ namespace Rhino.Runtime.Code.Storage.Local
         public override bool IsHidden(TCode code)
         {
             // Code with no uri is never treated as hidden.
-            return ((ICode)code).HasUri() && code.Uri.TryCheckHidden();
+            return code.HasUri() && code.Uri.TryCheckHidden();
         }
 
         protected override void OnLibraryChanged()
