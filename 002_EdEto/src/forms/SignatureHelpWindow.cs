@@ -113,8 +113,7 @@ namespace Ed.Eto.forms
         /// </summary>
         private (ObservableCollection<SignatureHelpItem>, int, int) getSigData()
         {
-            var result = (SignatureHelpItems, ActiveSignature, ActiveParameterIndex);
-            return result;
+            return (SignatureHelpItems, ActiveSignature, ActiveParameterIndex);
         }
 
         private void SetClientSize(int width, int height)
