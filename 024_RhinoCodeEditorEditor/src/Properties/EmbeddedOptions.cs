@@ -55,12 +55,10 @@ namespace RhinoCodeEditor.Editor.Properties
                 return left ?? right;
 
             // The layout intersection is delegated to the LayoutOptions & operator.
-            var options = new EmbeddedOptions
+            return new EmbeddedOptions
             {
                 EditorLayout = left.EditorLayout & right.EditorLayout
             };
-
-            return options;
         }
 
         /// <summary>
@@ -75,12 +73,10 @@ namespace RhinoCodeEditor.Editor.Properties
                 return left ?? right;
 
             // The layout union is delegated to the LayoutOptions | operator.
-            var options = new EmbeddedOptions
+            return new EmbeddedOptions
             {
                 EditorLayout = left.EditorLayout | right.EditorLayout
             };
-
-            return options;
         }
 
         /// <summary>
@@ -95,12 +91,10 @@ namespace RhinoCodeEditor.Editor.Properties
                 return left ?? right;
 
             // The exclusion is delegated to the LayoutOptions ^ operator.
-            var options = new EmbeddedOptions
+            return new EmbeddedOptions
             {
                 EditorLayout = left.EditorLayout ^ right.EditorLayout
             };
-
-            return options;
         }
 
         /// <summary>
