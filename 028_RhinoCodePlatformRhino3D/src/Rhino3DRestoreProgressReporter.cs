@@ -15,7 +15,7 @@ namespace RhinoCodePlatform.Rhino3D
     private readonly UITimer _timer;
 
     private bool _completed = false;
-    private int _offset = 50;
+    private int _offset = START;
 
     public Rhino3DRestoreProgressReporter(double waitMiliSecondsBeforeStart = 200)
     {
