@@ -85,7 +85,7 @@ namespace RhinoCodePlatform.Projects
     /// Any major below 8 counts as legacy, which matches FIRST_SUPPORTED_RHINO. Legacy targets
     /// restrict languages, skip source libraries and pack libraries as archives instead.
     /// </summary>
-    public static bool IsLegacyHost(HostVersionSpec hostVersion) => hostVersion.Major < 8;
+    public static bool IsLegacyHost(HostVersionSpec hostVersion) => hostVersion.Major < FIRST_SUPPORTED_RHINO;
 
     /// <summary>
     /// Attempts to parse a specified version target
