@@ -249,8 +249,8 @@ namespace IOComponents
             {
                 return false;
             }
-            var num = attributes.LayerIndex;
-            if (settings.LayerIndexFilter >= 0 && (int)num != settings.LayerIndexFilter)
+            var layerIndex = attributes.LayerIndex;
+            if (settings.LayerIndexFilter >= 0 && (int)layerIndex != settings.LayerIndexFilter)
             {
                 return false;
             }
@@ -262,7 +262,7 @@ namespace IOComponents
             // hidden or locked layers then also remove their objects.
             if (!settings.HiddenObjects || !settings.LockedObjects)
             {
-                Layer layer = obj.Document.Layers[(int)num];
+                Layer layer = obj.Document.Layers[(int)layerIndex];
                 if (!settings.HiddenObjects && layer.IsVisible == false)
                 {
                     return false;

@@ -250,12 +250,12 @@ namespace IOComponents.Contextual
 						// Highlight alpha is 75% of the zoom fade. It is drawn as an inner hook
 						// inset by 1 px with radius 2, and its gradient fades from white at the
 						// top to transparent.
-						int num = Convert.ToInt32((float)0.75 * GH_Canvas.ZoomFadeMedium);
-						if (num > 0)
+						int alpha = Convert.ToInt32((float)0.75 * GH_Canvas.ZoomFadeMedium);
+						if (alpha > 0)
 						{
 							bounds.Inflate(-1f, -1f);
 							bounds.Width -= .5f;
-							var color1 = Color.FromArgb(num, Color.White);
+							var color1 = Color.FromArgb(alpha, Color.White);
 							var color2 = Color.FromArgb(0, Color.White);
 
 							using (var path = ToHookShape(bounds, 2f))
@@ -272,10 +272,10 @@ namespace IOComponents.Contextual
 							}
 						}
 
-						num = GH_Canvas.ZoomFadeLow;
+						alpha = GH_Canvas.ZoomFadeLow;
 						// The nickname and icon are drawn only when zoomed in enough and the
 						// nickname is not blank, so a blank nickname also hides the icon.
-						if (num > 0 && string.IsNullOrWhiteSpace(this.Owner.NickName) == false)
+						if (alpha > 0 && string.IsNullOrWhiteSpace(this.Owner.NickName) == false)
 						{
 							PointF point = new PointF(this._nameBounds.X + this._nameBounds.Width * 0.5f, this._nameBounds.Y + this._nameBounds.Height * 0.5f);
 

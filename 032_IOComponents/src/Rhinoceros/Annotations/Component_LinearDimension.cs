@@ -195,11 +195,11 @@ namespace IOComponents.Rhinoceros.Annotations
 
         protected override void SolveInstance(IGH_DataAccess DA)
         {
-            int num = 0;
-            // The inputs are read in the same order as the inputs array, with num stepping through
+            int inputIndex = 0;
+            // The inputs are read in the same order as the inputs array, with inputIndex stepping through
             // it, so reordering that array also reorders these reads. The first failed read
             // short-circuits the chain and the method returns without setting any output.
-            if (!TryGetData(DA, inputs[num++].Param.Name, out GH_LinearDimension dimension) || !TryGetData(DA, inputs[num++].Param.Name, out Line? line) || !TryGetData(DA, inputs[num++].Param.Name, out Point3d? point) || !TryGetData(DA, inputs[num++].Param.Name, out Point3d? point2) || !TryGetData(DA, inputs[num++].Param.Name, out string text) || !TryGetData(DA, inputs[num++].Param.Name, out ModelAnnotationStyle source) || !TryGetData(DA, inputs[num++].Param.Name, out AnnotationTextSettings annotationTextSettings) || !TryGetData(DA, inputs[num++].Param.Name, out AnnotationDimensionSettings annotationDimensionSettings) || !TryGetData(DA, inputs[num++].Param.Name, out AnnotationArrowSettings annotationArrowSettings) || !TryGetData(DA, inputs[num++].Param.Name, out AnnotationUnitsSettings annotationUnitsSettings) || !TryGetData(DA, inputs[num++].Param.Name, out AnnotationToleranceSettings annotationToleranceSettings))
+            if (!TryGetData(DA, inputs[inputIndex++].Param.Name, out GH_LinearDimension dimension) || !TryGetData(DA, inputs[inputIndex++].Param.Name, out Line? line) || !TryGetData(DA, inputs[inputIndex++].Param.Name, out Point3d? point) || !TryGetData(DA, inputs[inputIndex++].Param.Name, out Point3d? point2) || !TryGetData(DA, inputs[inputIndex++].Param.Name, out string text) || !TryGetData(DA, inputs[inputIndex++].Param.Name, out ModelAnnotationStyle source) || !TryGetData(DA, inputs[inputIndex++].Param.Name, out AnnotationTextSettings annotationTextSettings) || !TryGetData(DA, inputs[inputIndex++].Param.Name, out AnnotationDimensionSettings annotationDimensionSettings) || !TryGetData(DA, inputs[inputIndex++].Param.Name, out AnnotationArrowSettings annotationArrowSettings) || !TryGetData(DA, inputs[inputIndex++].Param.Name, out AnnotationUnitsSettings annotationUnitsSettings) || !TryGetData(DA, inputs[inputIndex++].Param.Name, out AnnotationToleranceSettings annotationToleranceSettings))
             {
                 return;
             }
@@ -357,22 +357,22 @@ namespace IOComponents.Rhinoceros.Annotations
                 // inputs. So the Base Line output is the arrow line, and Points A and B are the
                 // extension line ends.
                 dimension.Value.Get3dPoints(out ext1End, out ext2End, out arrow1End, out arrow2End, out dimLinePoint, out textPoint);
-                int num2 = 0;
-                // The outputs are written in the order of the outputs array, with num2 stepping
+                int outputIndex = 0;
+                // The outputs are written in the order of the outputs array, with outputIndex stepping
                 // through it, so the two must stay aligned.
-                TrySetData(DA, outputs[num2++].Param.Name, () => dimension);
-                TrySetData(DA, outputs[num2++].Param.Name, () => new Line(arrow1End, arrow2End));
-                TrySetData(DA, outputs[num2++].Param.Name, () => ext1End);
-                TrySetData(DA, outputs[num2++].Param.Name, () => ext2End);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => dimension);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => new Line(arrow1End, arrow2End));
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ext1End);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ext2End);
                 // The settings outputs come from the overrides only. With no overrides they are
                 // null, even when the style defines those settings.
-                TrySetData(DA, outputs[num2++].Param.Name, () => ((GH_AnnotationBase)dimension).PlainText);
-                TrySetData(DA, outputs[num2++].Param.Name, () => ((GH_AnnotationBase)dimension).Style);
-                TrySetData(DA, outputs[num2++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.TextSettings);
-                TrySetData(DA, outputs[num2++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.DimensionSettings);
-                TrySetData(DA, outputs[num2++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.ArrowSettings);
-                TrySetData(DA, outputs[num2++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.UnitsSettings);
-                TrySetData(DA, outputs[num2++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.ToleranceSettings);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ((GH_AnnotationBase)dimension).PlainText);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ((GH_AnnotationBase)dimension).Style);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.TextSettings);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.DimensionSettings);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.ArrowSettings);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.UnitsSettings);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.ToleranceSettings);
             }
         }
     }

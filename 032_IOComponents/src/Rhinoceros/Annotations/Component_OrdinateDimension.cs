@@ -264,11 +264,11 @@ namespace IOComponents.Rhinoceros.Annotations
             OrdinateDimension.MeasuredDirection? measuredDirection;
             if (!TryGetData(DA, inputs[inputIndex++].Param.Name, out measuredDirection)) { return; }
 
-            Point3d? point3d;
-            if (!TryGetData(DA, inputs[inputIndex++].Param.Name, out point3d)) { return; }
+            Point3d? featureLocation;
+            if (!TryGetData(DA, inputs[inputIndex++].Param.Name, out featureLocation)) { return; }
 
-            Point3d? point3d2;
-            if (!TryGetData(DA, inputs[inputIndex++].Param.Name, out point3d2)) { return; }
+            Point3d? dimensionLocation;
+            if (!TryGetData(DA, inputs[inputIndex++].Param.Name, out dimensionLocation)) { return; }
 
             double? kX;
             if (!TryGetData(DA, inputs[inputIndex++].Param.Name, out kX)) { return; }
@@ -294,7 +294,7 @@ namespace IOComponents.Rhinoceros.Annotations
             // The dimension is rebuilt only when at least one input other than the dimension
             // itself is given; otherwise an incoming dimension passes through unchanged to the
             // outputs.
-            if (AnyHasValue(plane, measuredDirection, point3d, point3d2, kX, kY, text, style, textSettings, unitsSettings, toleranceSettings))
+            if (AnyHasValue(plane, measuredDirection, featureLocation, dimensionLocation, kX, kY, text, style, textSettings, unitsSettings, toleranceSettings))
             {
                 // Starts from a shallow copy so the incoming dimension is never edited in place;
                 // with no input dimension a new one is created.
@@ -305,26 +305,26 @@ namespace IOComponents.Rhinoceros.Annotations
                 if (plane is null) { plane = dimension?.Value?.Plane ?? Plane.WorldXY; }
                 if (measuredDirection is null) { measuredDirection = dimension?.Value?.Direction ?? OrdinateDimension.MeasuredDirection.XAxis; }
 
-                if (point3d is null)
+                if (featureLocation is null)
                 {
                     // Recovers the feature point in world space from the existing dimension's
                     // plane coordinates; yields null when there is no existing dimension, leaving
                     // the fallback below to fill it.
-                    point3d = dimension?.Value?.Plane.PointAt(dimension.Value.DefPoint.X, dimension.Value.DefPoint.Y);
-                    if(!point3d.HasValue) { point3d = null; }
+                    featureLocation = dimension?.Value?.Plane.PointAt(dimension.Value.DefPoint.X, dimension.Value.DefPoint.Y);
+                    if(!featureLocation.HasValue) { featureLocation = null; }
                 }
-                if (point3d2 is null)
+                if (dimensionLocation is null)
                 {
-                    point3d2 = dimension?.Value?.Plane.PointAt(dimension.Value.LeaderPoint.X, dimension.Value.LeaderPoint.Y);
-                    if (!point3d2.HasValue) { point3d2 = null; }
+                    dimensionLocation = dimension?.Value?.Plane.PointAt(dimension.Value.LeaderPoint.X, dimension.Value.LeaderPoint.Y);
+                    if (!dimensionLocation.HasValue) { dimensionLocation = null; }
                 }
 
                 // When only the feature point is known, the leader point is put on the base plane
                 // by keeping just the measured coordinate. For example, with direction X and a
                 // feature at plane parameters (3, 5), the leader lands at (3, 0).
-                if (point3d.HasValue && point3d2 is null)
+                if (featureLocation.HasValue && dimensionLocation is null)
                 {
-                    if (plane.Value.ClosestParameter(point3d.Value, out double u, out double v))
+                    if (plane.Value.ClosestParameter(featureLocation.Value, out double u, out double v))
                     {
                         switch (measuredDirection)
                         {
@@ -340,19 +340,19 @@ namespace IOComponents.Rhinoceros.Annotations
                         }
                         // Placing the leader on the measured axis means the dimension starts with
                         // no perpendicular run before any kink offsets apply.
-                        point3d2 = plane.Value.PointAt(u, v);
+                        dimensionLocation = plane.Value.PointAt(u, v);
                     }
                     else
                     {
                         // If the feature point cannot be projected onto the plane, the leader
                         // collapses onto the feature point so both values still exist for
                         // AdjustFromPoints.
-                        point3d2 = point3d;
+                        dimensionLocation = featureLocation;
                     }
                 }
-                else if (point3d is null && point3d2.HasValue)
+                else if (featureLocation is null && dimensionLocation.HasValue)
                 {
-                    if (plane.Value.ClosestParameter(point3d2.Value, out double u, out double v))
+                    if (plane.Value.ClosestParameter(dimensionLocation.Value, out double u, out double v))
                     {
                         switch (measuredDirection)
                         {
@@ -366,17 +366,17 @@ namespace IOComponents.Rhinoceros.Annotations
                                 u = 0.0;
                                 break;
                         }
-                        point3d = plane.Value.PointAt(u, v);
+                        featureLocation = plane.Value.PointAt(u, v);
                     }
                     else
                     {
-                        point3d = point3d2;
+                        featureLocation = dimensionLocation;
                     }
                 }
-                else if (point3d is null && point3d2 is null)
+                else if (featureLocation is null && dimensionLocation is null)
                 {
-                    point3d = plane.Value.Origin;
-                    point3d2 = point3d;
+                    featureLocation = plane.Value.Origin;
+                    dimensionLocation = featureLocation;
                 }
 
                 // An explicit offset wins, then the existing dimension's offset, then zero.
@@ -386,7 +386,7 @@ namespace IOComponents.Rhinoceros.Annotations
                 // Every nullable used here has been filled above, so the Value accesses cannot
                 // throw. The plane origin is always the measuring base point, so a base point from
                 // an existing dimension is never kept.
-                ordinateDimension.AdjustFromPoints(plane.Value, measuredDirection.Value, plane.Value.Origin, point3d.Value, point3d2.Value, kX.Value, kY.Value);
+                ordinateDimension.AdjustFromPoints(plane.Value, measuredDirection.Value, plane.Value.Origin, featureLocation.Value, dimensionLocation.Value, kX.Value, kY.Value);
 
                 ModelAnnotationStyle overrides = dimension?.Overrides;
 

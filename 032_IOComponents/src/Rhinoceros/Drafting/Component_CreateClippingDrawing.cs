@@ -1697,9 +1697,9 @@ namespace IOComponents.Rhinoceros.Drafting
                 }
                 case GH_GeometryGroup grp:
                 {
-                    foreach (var obj3 in grp.Objects)
+                    foreach (var member in grp.Objects)
                     {
-                        ComputeSectionDrawing(Grasshopper.Rhinoceros.Model.ModelObject.Cast(obj3), sectioner, xform, drawing, token, owner, parents);
+                        ComputeSectionDrawing(Grasshopper.Rhinoceros.Model.ModelObject.Cast(member), sectioner, xform, drawing, token, owner, parents);
                     }
                     return;
                 }

@@ -73,22 +73,22 @@ namespace IOComponents.Rhinoceros.FileIO
         {
             // Each TryGetData returning false ends the solve without output; a true result with no
             // value leaves the nullable empty so the default applies.
-            if (!TryGetData<FileSkpWriteOptions.SketchUpVersion>(DA, "Version", out var value0))
+            if (!TryGetData<FileSkpWriteOptions.SketchUpVersion>(DA, "Version", out var version))
             {
                 return;
             }
 
-            if (!TryGetData<bool>(DA, "Group Objects", out var value1))
+            if (!TryGetData<bool>(DA, "Group Objects", out var groupObjects))
             {
                 return;
             }
 
-            if (!TryGetData<bool>(DA, "Regions As Polygons", out var value2))
+            if (!TryGetData<bool>(DA, "Regions As Polygons", out var regionsAsPolygons))
             {
                 return;
             }
 
-            if (!TryGetData<double>(DA, "Max Angle", out var value3))
+            if (!TryGetData<double>(DA, "Max Angle", out var maxAngle))
             {
                 return;
             }
@@ -96,24 +96,24 @@ namespace IOComponents.Rhinoceros.FileIO
             // Max Angle is stored in degrees, so a value entered in radians (when the user
             // switches the input off degrees) is converted here; 0.2618 radians becomes 15
             // degrees.
-            if (value3.HasValue && Params.IndexOfInputParam("Max Angle") is int index && index >= 0 && Params.Input[index] is Param_Number input && input.AngleParameter && !input.UseDegrees)
+            if (maxAngle.HasValue && Params.IndexOfInputParam("Max Angle") is int index && index >= 0 && Params.Input[index] is Param_Number input && input.AngleParameter && !input.UseDegrees)
             {
-                value3 = new double?(RhinoMath.ToDegrees(value3.Value));
+                maxAngle = new double?(RhinoMath.ToDegrees(maxAngle.Value));
             }
 
             // An integer outside the enum is rejected rather than clamped, so the Min and Max
             // below only matter for the default.
-            if (value0.HasValue && !Enum.IsDefined(typeof(FileSkpWriteOptions.SketchUpVersion), value0.Value))
+            if (version.HasValue && !Enum.IsDefined(typeof(FileSkpWriteOptions.SketchUpVersion), version.Value))
             {
                 AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Invalid version.");
                 return;
             }
             FileSkpWriteOptions options = new FileSkpWriteOptions
             {
-                Version = (FileSkpWriteOptions.SketchUpVersion)Math.Max(0, Math.Min((int?)value0 ?? 14, 14)),
-                GroupObjects = value1 ?? true,
-                ExportPlanarRegionsAsPolygons = value2 ?? false,
-                MaxAngle = value3 ?? 15.0
+                Version = (FileSkpWriteOptions.SketchUpVersion)Math.Max(0, Math.Min((int?)version ?? 14, 14)),
+                GroupObjects = groupObjects ?? true,
+                ExportPlanarRegionsAsPolygons = regionsAsPolygons ?? false,
+                MaxAngle = maxAngle ?? 15.0
             };
 
             // Output is set through a delegate so the cast runs only when the output parameter

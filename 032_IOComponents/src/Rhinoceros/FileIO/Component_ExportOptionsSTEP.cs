@@ -60,39 +60,39 @@ namespace IOComponents.Rhinoceros.FileIO
         {
             // Each read that fails ends the solve; a read that succeeds but is empty yields a null
             // that takes the default below.
-            if (!TryGetData<FileStpWriteOptions.StepSchema>(DA, "Schema", out var value0))
+            if (!TryGetData<FileStpWriteOptions.StepSchema>(DA, "Schema", out var schema))
             {
                 return;
             }
 
-            if (!TryGetData<bool>(DA, "Split Closed Surfaces", out var value1))
+            if (!TryGetData<bool>(DA, "Split Closed Surfaces", out var splitClosedSurfaces))
             {
                 return;
             }
 
-            if (!TryGetData<bool>(DA, "Export Trims", out var value2))
+            if (!TryGetData<bool>(DA, "Export Trims", out var exportTrims))
             {
                 return;
             }
 
-            if (!TryGetData<bool>(DA, "Export Black", out var value3))
+            if (!TryGetData<bool>(DA, "Export Black", out var exportBlack))
             {
                 return;
             }
 
             // A schema number not defined in the enum produces an error and no options, for
             // example 4.
-            if (value0.HasValue && !Enum.IsDefined(typeof(FileStpWriteOptions.StepSchema), value0.Value))
+            if (schema.HasValue && !Enum.IsDefined(typeof(FileStpWriteOptions.StepSchema), schema.Value))
             {
                 AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Invalid schema.");
                 return;
             }
             FileStpWriteOptions options = new FileStpWriteOptions
             {
-                Schema = (FileStpWriteOptions.StepSchema)Math.Max(0, Math.Min((int?)value0 ?? 3, 3)),
-                SplitClosedSurfaces = value1 ?? false,
-                Export2dCurves = value2 ?? false,
-                ExportBlack = value3 ?? true
+                Schema = (FileStpWriteOptions.StepSchema)Math.Max(0, Math.Min((int?)schema ?? 3, 3)),
+                SplitClosedSurfaces = splitClosedSurfaces ?? false,
+                Export2dCurves = exportTrims ?? false,
+                ExportBlack = exportBlack ?? true
             };
 
             TrySetData(DA, "Options", () => ModelExportOptions.Cast(options));

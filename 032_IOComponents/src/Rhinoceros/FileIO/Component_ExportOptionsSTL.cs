@@ -49,31 +49,31 @@ namespace IOComponents.Rhinoceros.FileIO
         // The main function of the component.
         protected override void SolveInstance(IGH_DataAccess DA)
         {
-            if (!TryGetData<bool>(DA, "Binary", out var value0))
+            if (!TryGetData<bool>(DA, "Binary", out var binary))
             {
                 return;
             }
 
-            if (!TryGetData<bool>(DA, "Open Objects", out var value1))
+            if (!TryGetData<bool>(DA, "Open Objects", out var openObjects))
             {
                 return;
             }
 
             // Meshing settings are read as MeshingParameters, not as the ModelMeshingParameters
             // type of the input.
-            if (!TryGetData<MeshingParameters>(DA, "Mesher Settings", out var value2))
+            if (!TryGetData<MeshingParameters>(DA, "Mesher Settings", out var mesherSettings))
             {
                 return;
             }
 
             FileStlWriteOptions options = new FileStlWriteOptions
             {
-                BinaryFile = value0 ?? true,
-                ExportOpenObjects = value1 ?? true
+                BinaryFile = binary ?? true,
+                ExportOpenObjects = openObjects ?? true
             };
             // With no meshing input, the unset model settings are resolved against the owning
             // document; OnPingDocument may be null, and then null is passed.
-            options.MeshingParameters = value2 ?? ModelMeshingParameters.Unset.ToMeshingParameters(OnPingDocument()?.RhinoDocument);
+            options.MeshingParameters = mesherSettings ?? ModelMeshingParameters.Unset.ToMeshingParameters(OnPingDocument()?.RhinoDocument);
             TrySetData(DA, "Options", () => ModelExportOptions.Cast(options));
         }
     }

@@ -169,22 +169,22 @@ namespace IOComponents.Rhinoceros.Render
 
             if (inputTexture is not null)
             {
-                var index2 = 0;
+                var outputIndex = 0;
                 // The texture itself is output only when the input combination was valid; the
                 // other outputs are still filled from the texture.
-                TrySetData(DA, outputs[index2++].Param.Name, () => !valid ? default : inputTexture);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => !valid ? default : inputTexture);
                 // Each value is read back from the texture, so outputs show the clamped values
                 // actually stored.
-                TrySetData(DA, outputs[index2++].Param.Name, () => inputTexture.Name);
-                TrySetData(DA, outputs[index2++].Param.Name, () => inputTexture.GetTextureSlot("color-one"));
-                TrySetData(DA, outputs[index2++].Param.Name, () => inputTexture.GetTextureSlot("color-two"));
-                TrySetData(DA, outputs[index2++].Param.Name, () => inputTexture.GetFieldValue<bool>("swap-colors"));
-                TrySetData(DA, outputs[index2++].Param.Name, () => inputTexture.GetFieldValue<bool>("super-sample"));
-                TrySetData(DA, outputs[index2++].Param.Name, () => inputTexture.GetFieldValue<double>("grain-thickness"));
-                TrySetData(DA, outputs[index2++].Param.Name, () => inputTexture.GetFieldValue<double>("radial-noise"));
-                TrySetData(DA, outputs[index2++].Param.Name, () => inputTexture.GetFieldValue<double>("axial-noise"));
-                TrySetData(DA, outputs[index2++].Param.Name, () => inputTexture.GetFieldValue<double>("blur-1"));
-                TrySetData(DA, outputs[index2++].Param.Name, () => inputTexture.GetFieldValue<double>("blur-2"));
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => inputTexture.Name);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => inputTexture.GetTextureSlot("color-one"));
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => inputTexture.GetTextureSlot("color-two"));
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => inputTexture.GetFieldValue<bool>("swap-colors"));
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => inputTexture.GetFieldValue<bool>("super-sample"));
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => inputTexture.GetFieldValue<double>("grain-thickness"));
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => inputTexture.GetFieldValue<double>("radial-noise"));
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => inputTexture.GetFieldValue<double>("axial-noise"));
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => inputTexture.GetFieldValue<double>("blur-1"));
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => inputTexture.GetFieldValue<double>("blur-2"));
             }
         }
     }
