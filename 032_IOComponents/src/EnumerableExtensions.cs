@@ -250,7 +250,7 @@ namespace IOComponents
                 return false;
             }
             var layerIndex = attributes.LayerIndex;
-            if (settings.LayerIndexFilter >= 0 && (int)layerIndex != settings.LayerIndexFilter)
+            if (settings.LayerIndexFilter >= 0 && layerIndex != settings.LayerIndexFilter)
             {
                 return false;
             }
@@ -262,7 +262,7 @@ namespace IOComponents
             // hidden or locked layers then also remove their objects.
             if (!settings.HiddenObjects || !settings.LockedObjects)
             {
-                Layer layer = obj.Document.Layers[(int)layerIndex];
+                Layer layer = obj.Document.Layers[layerIndex];
                 if (!settings.HiddenObjects && layer.IsVisible == false)
                 {
                     return false;

@@ -223,7 +223,7 @@ namespace IOComponents.ModelAttributes
 
       if (retrievedKeyValues)
       {
-        var attributes = (Grasshopper.Rhinoceros.ModelComponentContent.Attributes)modelComponent?.ToAttributes();
+        var attributes = modelComponent?.ToAttributes();
         if (keys != null)
         {
           // The entries are edited on a copy, which is stored back into the attributes below.

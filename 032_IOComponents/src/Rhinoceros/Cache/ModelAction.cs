@@ -141,7 +141,7 @@ namespace IOComponents.Rhinoceros.Cache
           }
           // Reached when an integer cast gives an enum number with no named member, for example 7.
           return null;
-        case Attributes attributes: return new ModelAction((Attributes) attributes);
+        case Attributes attributes: return new ModelAction(attributes);
         // A boolean maps to the True or False extremes, not to Push or Pull.
         case GH_Boolean _bool: return Cast(_bool.Value ? Type.True : Type.False);
         case GH_Integer integer: return Cast((Type) integer.Value);

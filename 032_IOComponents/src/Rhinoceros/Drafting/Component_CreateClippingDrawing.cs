@@ -901,7 +901,7 @@ namespace IOComponents.Rhinoceros.Drafting
                 };
                 var hiddenDisplayAttrs = new ObjectDisplay.Attributes
                 {
-                    Color = new ObjectDisplayColor.Value(ObjectColorSource.ColorFromObject, (ModelColor)HiddenGrey),
+                    Color = new ObjectDisplayColor.Value(ObjectColorSource.ColorFromObject, HiddenGrey),
                 };
 
                 // Bucket each segment by its visibility and whether it is a tangent.

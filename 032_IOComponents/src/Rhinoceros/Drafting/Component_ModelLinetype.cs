@@ -21,21 +21,21 @@ namespace IOComponents.Rhinoceros.Drafting
     /// </summary>
     private static readonly ParamDefinition[] inputs = new ParamDefinition[10]
     {
-      new ParamDefinition((IGH_Param) new Param_ModelLinetype()
+      new ParamDefinition(new Param_ModelLinetype()
       {
         Name = "Linetype",
         NickName = "L",
         Description = ("The Rhino model linetype"),
         Optional = true
       }, ParamRelevance.Binding),
-      new ParamDefinition((IGH_Param) new Param_String()
+      new ParamDefinition(new Param_String()
       {
         Name = "Name",
         NickName = "N",
         Description = ("The name of the linetype"),
         Optional = true
       }, ParamRelevance.Primary),
-      new ParamDefinition((IGH_Param) new Param_Number()
+      new ParamDefinition(new Param_Number()
       {
         Name = "Segments",
         NickName = "S",
@@ -43,35 +43,35 @@ namespace IOComponents.Rhinoceros.Drafting
         Optional = true,
         Access = GH_ParamAccess.list
       }, ParamRelevance.Primary),
-      new ParamDefinition((IGH_Param) new Param_Integer()
+      new ParamDefinition(new Param_Integer()
       {
         Name = "Cap Style",
         NickName = "Cs",
         Description = ($"Cap Style: \r\n{LineCapStyle.Round:D}) Round\r\n" + $"{LineCapStyle.Flat:D}) Flat\r\n" + $"{LineCapStyle.Square:D}) Square"),
         Optional = true
       }, ParamRelevance.Primary),
-      new ParamDefinition((IGH_Param) new Param_Integer()
+      new ParamDefinition(new Param_Integer()
       {
         Name = "Join Style",
         NickName = "Js",
         Description = ($"Join Style: \r\n{LineJoinStyle.Round:D}) Round\r\n" + $"{LineJoinStyle.Miter:D}) Miter\r\n" + $"{LineJoinStyle.Bevel:D}) Bevel"),
         Optional = true
       }, ParamRelevance.Primary),
-      new ParamDefinition((IGH_Param) new Param_Number()
+      new ParamDefinition(new Param_Number()
       {
         Name = "Width",
         NickName = "W",
         Description = ("The linetype width when no taper points are defined"),
         Optional = true
       }, ParamRelevance.Primary),
-      new ParamDefinition((IGH_Param) new Param_ModelUnitSystem()
+      new ParamDefinition(new Param_ModelUnitSystem()
       {
         Name = "Width Units",
         NickName = "Wu",
         Description = ("The line width values will use these units to determine the size of the line on the screen."),
         Optional = true
       }, ParamRelevance.Primary),
-      new ParamDefinition((IGH_Param) new Param_Number()
+      new ParamDefinition(new Param_Number()
       {
         Name = "Taper Widths",
         NickName = "Tw",
@@ -79,7 +79,7 @@ namespace IOComponents.Rhinoceros.Drafting
         Access = GH_ParamAccess.list,
         Optional = true
       }, ParamRelevance.Secondary),
-      new ParamDefinition((IGH_Param) new Param_Number()
+      new ParamDefinition(new Param_Number()
       {
         Name = "Taper Positions",
         NickName = "Tp",
@@ -87,7 +87,7 @@ namespace IOComponents.Rhinoceros.Drafting
         Access = GH_ParamAccess.list,
         Optional = true
       }, ParamRelevance.Secondary),
-      new ParamDefinition((IGH_Param) new Param_Integer()
+      new ParamDefinition(new Param_Integer()
       {
         Name = "Scaling Style",
         NickName = "Ss",
@@ -100,51 +100,51 @@ namespace IOComponents.Rhinoceros.Drafting
     /// </summary>
     private static readonly ParamDefinition[] outputs = new ParamDefinition[10]
     {
-      new ParamDefinition((IGH_Param) new Param_ModelLinetype()
+      new ParamDefinition(new Param_ModelLinetype()
       {
         Name = "Linetype",
         NickName = "L",
         Description = ("The Rhino model linetype")
       }, ParamRelevance.Binding),
-      new ParamDefinition((IGH_Param) new Param_String()
+      new ParamDefinition(new Param_String()
       {
         Name = "Name",
         NickName = "N",
         Description = ("The name of the linetype")
       }, ParamRelevance.Primary),
-      new ParamDefinition((IGH_Param) new Param_Number()
+      new ParamDefinition(new Param_Number()
       {
         Name = "Segments",
         NickName = "S",
         Description = ("A list of segment lengths in millimeters. Positive values are interpreted as a line. Negative values are interpreted as a gap. If the parameter is empty or undefined, the line will be continuous."),
         Access = GH_ParamAccess.list
       }, ParamRelevance.Primary),
-      new ParamDefinition((IGH_Param) new Param_Integer()
+      new ParamDefinition(new Param_Integer()
       {
         Name = "Cap Style",
         NickName = "Cs",
         Description = ($"Cap Style: \r\n{LineCapStyle.Round:D}) Round\r\n" + $"{LineCapStyle.Flat:D}) Flat\r\n" + $"{LineCapStyle.Square:D}) Square")
       }, ParamRelevance.Primary),
-      new ParamDefinition((IGH_Param) new Param_Integer()
+      new ParamDefinition(new Param_Integer()
       {
         Name = "Join Style",
         NickName = "Js",
         Description = ($"Join Style: \r\n{LineJoinStyle.Round:D}) Round\r\n" + $"{LineJoinStyle.Miter:D}) Miter\r\n" + $"{LineJoinStyle.Bevel:D}) Bevel")
       }, ParamRelevance.Primary),
-      new ParamDefinition((IGH_Param) new Param_Number()
+      new ParamDefinition(new Param_Number()
       {
         Name = "Width",
         NickName = "W",
         Description = ("The linetype width when no taper points are defined"),
         Optional = true
       }, ParamRelevance.Primary),
-      new ParamDefinition((IGH_Param) new Param_ModelUnitSystem()
+      new ParamDefinition(new Param_ModelUnitSystem()
       {
         Name = "Width Units",
         NickName = "Wu",
         Description = ("The line width values will use these units to determine the size of the line on the screen.")
       }, ParamRelevance.Primary),
-      new ParamDefinition((IGH_Param) new Param_Number()
+      new ParamDefinition(new Param_Number()
       {
         Name = "Taper Widths",
         NickName = "Tw",
@@ -152,7 +152,7 @@ namespace IOComponents.Rhinoceros.Drafting
         Access = GH_ParamAccess.list,
         Optional = true
       }, ParamRelevance.Secondary),
-      new ParamDefinition((IGH_Param) new Param_Number()
+      new ParamDefinition(new Param_Number()
       {
         Name = "Taper Positions",
         NickName = "Tp",
@@ -160,7 +160,7 @@ namespace IOComponents.Rhinoceros.Drafting
         Access = GH_ParamAccess.list,
         Optional = true
       }, ParamRelevance.Secondary),
-      new ParamDefinition((IGH_Param) new Param_Integer()
+      new ParamDefinition(new Param_Integer()
       {
         Name = "Scaling Style",
         NickName = "Ss",

@@ -22,9 +22,9 @@ namespace IOComponents.Rhinoceros.FileIO
         private static readonly ParamDefinition[] inputs = new ParamDefinition[]
         {
             new ParamDefinition( new Param_Integer { Name = "Version", NickName = "V", Description = "The file version.", Optional = true }),
-            new ParamDefinition(((Param_Boolean)new Param_Boolean { Name = "Group Objects", NickName = "Go", Description = "Export groups.", Optional = true }).SetDefaultValue(true)),
-            new ParamDefinition(((Param_Boolean)new Param_Boolean { Name = "Regions As Polygons", NickName = "Rap", Description = "Export planar regions as polygons.", Optional = true }).SetDefaultValue(false)),
-            new ParamDefinition(((Param_Number)new Param_Number { Name = "Max Angle", NickName = "Ma", Description = "Maximum angle.", Optional = true, AngleParameter = true, UseDegrees = true }).SetDefaultValue(15.0))
+            new ParamDefinition((new Param_Boolean { Name = "Group Objects", NickName = "Go", Description = "Export groups.", Optional = true }).SetDefaultValue(true)),
+            new ParamDefinition((new Param_Boolean { Name = "Regions As Polygons", NickName = "Rap", Description = "Export planar regions as polygons.", Optional = true }).SetDefaultValue(false)),
+            new ParamDefinition((new Param_Number { Name = "Max Angle", NickName = "Ma", Description = "Maximum angle.", Optional = true, AngleParameter = true, UseDegrees = true }).SetDefaultValue(15.0))
         };
         // The outputs of the component - defined once as static.
         private static readonly ParamDefinition[] outputs = new ParamDefinition[]

@@ -22,9 +22,9 @@ namespace IOComponents.Rhinoceros.FileIO
         private static readonly ParamDefinition[] inputs = new ParamDefinition[]
         {
             new ParamDefinition( new Param_Integer { Name = "Schema", NickName = "S", Description = "The file schema.", Optional = true }),
-            new ParamDefinition(((Param_Boolean)new Param_Boolean { Name = "Split Closed Surfaces", NickName = "Scs", Description = "Export closed surfaces split.", Optional = true }).SetDefaultValue(false)),
-            new ParamDefinition(((Param_Boolean)new Param_Boolean { Name = "Export Trims", NickName = "Et", Description = "Export surface trims.", Optional = true }).SetDefaultValue(false)),
-            new ParamDefinition(((Param_Boolean)new Param_Boolean { Name = "Export Black", NickName = "Eb", Description = "Export black geometry with no color.", Optional = true }).SetDefaultValue(true))
+            new ParamDefinition((new Param_Boolean { Name = "Split Closed Surfaces", NickName = "Scs", Description = "Export closed surfaces split.", Optional = true }).SetDefaultValue(false)),
+            new ParamDefinition((new Param_Boolean { Name = "Export Trims", NickName = "Et", Description = "Export surface trims.", Optional = true }).SetDefaultValue(false)),
+            new ParamDefinition((new Param_Boolean { Name = "Export Black", NickName = "Eb", Description = "Export black geometry with no color.", Optional = true }).SetDefaultValue(true))
         };
         // The outputs of the component - defined once as static.
         private static readonly ParamDefinition[] outputs = new ParamDefinition[]

@@ -24,9 +24,9 @@ namespace IOComponents.Rhinoceros.FileIO
         // The inputs of the component - defined once as static.
         private static readonly ParamDefinition[] inputs = new ParamDefinition[]
         {
-            new ParamDefinition(((Param_Boolean)new Param_Boolean { Name = "Binary", NickName = "B", Description = "Export in binary form.", Optional = true }).SetDefaultValue(true)),
-            new ParamDefinition(((Param_Boolean)new Param_Boolean { Name = "Open Objects", NickName = "Oo", Description = "Export open objects.", Optional = true }).SetDefaultValue(true)),
-            new ParamDefinition(((Param_ModelMeshingParameters)new Param_ModelMeshingParameters { Name = "Mesher Settings", NickName = "Ms", Description = "Meshing parameters.", Optional = true }).SetDefaultValue(ModelMeshingParameters.Unset))
+            new ParamDefinition((new Param_Boolean { Name = "Binary", NickName = "B", Description = "Export in binary form.", Optional = true }).SetDefaultValue(true)),
+            new ParamDefinition((new Param_Boolean { Name = "Open Objects", NickName = "Oo", Description = "Export open objects.", Optional = true }).SetDefaultValue(true)),
+            new ParamDefinition((new Param_ModelMeshingParameters { Name = "Mesher Settings", NickName = "Ms", Description = "Meshing parameters.", Optional = true }).SetDefaultValue(ModelMeshingParameters.Unset))
         };
         // The outputs of the component - defined once as static.
         private static readonly ParamDefinition[] outputs = new ParamDefinition[]
