@@ -192,23 +192,23 @@ namespace Rhino.Runtime.Code.Execution.Profiling
     /// <inheritdoc />
     public override int GetHashCode()
     {
-      var temp = 17;
+      var hash = 17;
       // Overflow from the repeated multiply by 23 wraps instead of throwing, even in a checked
       // build.
       unchecked
       {
-        temp = 23 * temp + Appearance.GetHashCode();
-        temp = 23 * temp + CanvasColor.GetHashCode();
-        temp = 23 * temp + TextColor.GetHashCode();
-        temp = 23 * temp + GridColor.GetHashCode();
-        temp = 23 * temp + AxisFont.GetHashCode();
-        temp = 23 * temp + AxisTextColor.GetHashCode();
-        temp = 23 * temp + AxisTickColor.GetHashCode();
-        temp = 23 * temp + AxisBorderColor.GetHashCode();
-        temp = 23 * temp + AxisBackgroundColor.GetHashCode();
+        hash = 23 * hash + Appearance.GetHashCode();
+        hash = 23 * hash + CanvasColor.GetHashCode();
+        hash = 23 * hash + TextColor.GetHashCode();
+        hash = 23 * hash + GridColor.GetHashCode();
+        hash = 23 * hash + AxisFont.GetHashCode();
+        hash = 23 * hash + AxisTextColor.GetHashCode();
+        hash = 23 * hash + AxisTickColor.GetHashCode();
+        hash = 23 * hash + AxisBorderColor.GetHashCode();
+        hash = 23 * hash + AxisBackgroundColor.GetHashCode();
       }
 
-      return temp;
+      return hash;
     }
 
     /// <inheritdoc />
