@@ -263,9 +263,9 @@ namespace IOComponents.ContentViewers
       {
         // The signature ties asynchronous preview results to this size, material state and owner.
         PreviewJobSignature = new PreviewJobSignature(x, y, material.RenderHash, Owner.InstanceGuid);
-        var flag = PreviewRenderResult.Cancelled;
-        Bitmap bitmap = RenderContent.GenerateRenderContentPreview(new LinearWorkflow(), material, x, y, true, PreviewJobSignature, PreviewAppearance, ref flag);
-        if (flag == PreviewRenderResult.Success)
+        var renderResult = PreviewRenderResult.Cancelled;
+        Bitmap bitmap = RenderContent.GenerateRenderContentPreview(new LinearWorkflow(), material, x, y, true, PreviewJobSignature, PreviewAppearance, ref renderResult);
+        if (renderResult == PreviewRenderResult.Success)
         {
           Image = bitmap;
         }

@@ -500,17 +500,17 @@ namespace IOComponents.Rhinoceros.UserText
             {
                 // The offset is appended as text after " + ", so -2 gives "%<PageNumber() + -2>%".
                 // Zero omits the arithmetic.
-                var num = 0;
+                var offset = 0;
 
-                if (!DA.GetData(0, ref num)) return;
+                if (!DA.GetData(0, ref offset)) return;
 
-                if (num == 0)
+                if (offset == 0)
                 {
                     DA.SetData(0, "%<PageNumber()>%");
                 }
                 else
                 {
-                    DA.SetData(0, "%<PageNumber() + " + num.ToString() + ">%");
+                    DA.SetData(0, "%<PageNumber() + " + offset.ToString() + ">%");
                 }
             }));
 
