@@ -134,12 +134,12 @@ namespace IOComponents
         {
           // Inputs whose nickname is blank are skipped. Their slots in names and trees stay null
           // and are still passed along at their index.
-          if (string.IsNullOrWhiteSpace((Params.Input[i] as IGH_InstanceDescription).NickName))
+          if (string.IsNullOrWhiteSpace(Params.Input[i].NickName))
             AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Parameters without a name will not be included.");
           else
           {
             access.GetDataTree(i, out GH_Structure<IGH_Goo> i_tree);
-            names[i] = (Params.Input[i] as IGH_InstanceDescription).NickName;
+            names[i] = Params.Input[i].NickName;
             trees[i] = i_tree;
           }
         }

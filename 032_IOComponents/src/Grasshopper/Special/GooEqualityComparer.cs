@@ -75,7 +75,7 @@ namespace Grasshopper.Special
       {
         // Referenced model content compares by ReferenceID only, so two references to the same
         // object match even if their values differ.
-        if ((x as IGH_Goo).IsReferencedData() || (y as IGH_Goo).IsReferencedData())
+        if (x.IsReferencedData() || y.IsReferencedData())
           return ((x as ModelContent).ReferenceID == (y as ModelContent).ReferenceID);
       }
       else if (x is IGH_GeometricGoo xg)
