@@ -112,11 +112,11 @@ namespace Ed.Eto.forms
                 // if the method is a user defined method, and the undefined method was detected (i.e. params weren't recorded for it.)
                 Func<string, string> parameterTitlePrep = (lbl) =>
                 {
-                    var splt = lbl.Split(' ');
+                    var words = lbl.Split(' ');
 
                     // A two-word label such as "int count" gives "count". Any other shape gives
                     // its first word.
-                    return splt.Length != 2 ? splt[0] : splt[1];
+                    return words.Length != 2 ? words[0] : words[1];
                 };
                 Func<string, string> parameterDescriptionPrep = (doc) =>
                 {
