@@ -87,7 +87,7 @@ namespace IOComponents.Rhinoceros.Filtering
         // Groups are keyed and ordered by a structural comparer, so the tree branches and the
         // Values list share one sorted order.
         var sortedData = new SortedList<object, List<IGH_ModelContentData>>(StructuralObjectComparer.Instance);
-        void cpf(object v, IGH_ModelContentData c)
+        void AddToGroup(object v, IGH_ModelContentData c)
         {
           // A null value becomes Type.Missing so items lacking a value are still grouped under a
           // usable key.
@@ -121,11 +121,11 @@ namespace IOComponents.Rhinoceros.Filtering
               if (propertyValue is IEnumerable<string> enumerable)
               {
                 foreach(var enumValue in enumerable)
-                  cpf(enumValue, c);
+                  AddToGroup(enumValue, c);
               }
               else
               {
-                cpf(propertyValue, c);
+                AddToGroup(propertyValue, c);
               }
             }
             else
@@ -134,7 +134,7 @@ namespace IOComponents.Rhinoceros.Filtering
               {
                 // User text is grouped by its keys, not its values.
                 foreach(var userTextString in userText.Keys)
-                  cpf(userTextString, c);
+                  AddToGroup(userTextString, c);
               }
               else
               {
