@@ -62,10 +62,10 @@ namespace IOComponents.Contextual
 
 			this._iconBounds = new RectangleF((float)Pivot.X - 24f, (float)Pivot.Y, 24f, 24f);
 			this._nameBounds = new RectangleF((float)Pivot.X, (float)Pivot.Y, (float)name_pixels, (float)24);
-			RectangleF bounds3 = RectangleF.Union(this._nameBounds, this._iconBounds);
-			bounds3.Inflate(1f, 1f);
-			bounds3.Width += (float)12;
-			base.Bounds = bounds3;
+			RectangleF bounds = RectangleF.Union(this._nameBounds, this._iconBounds);
+			bounds.Inflate(1f, 1f);
+			bounds.Width += (float)12;
+			base.Bounds = bounds;
 			// Nudged only after Bounds is set, so the offset moves the drawn icon and leaves the
 			// node size unchanged.
 			this._iconBounds.Offset(1.5f, 0.5f);

@@ -283,13 +283,13 @@ namespace IOComponents.Rhinoceros.Annotations
                         // out at about (0,0). That places the dimension line through the base
                         // line.
                         plane2.ClosestParameter(baseLine.From, out var s3, out var t3);
-                        Point2d point3 = new Point2d(s, t);
-                        Point2d point4 = new Point2d(s2, t2);
-                        Point2d point5 = new Point2d(s3, t3);
+                        Point2d extensionLine1End = new Point2d(s, t);
+                        Point2d extensionLine2End = new Point2d(s2, t2);
+                        Point2d pointOnDimensionLine = new Point2d(s3, t3);
                         linearDimension.Plane = plane2;
                         // Locations are set after the plane, because they are read in that plane's
                         // coordinates.
-                        linearDimension.SetLocations(point3, point4, point5);
+                        linearDimension.SetLocations(extensionLine1End, extensionLine2End, pointOnDimensionLine);
                     }
                 }
                 // Any overrides already on the input dimension are the starting point, so settings

@@ -227,16 +227,16 @@ namespace IOComponents.Rhinoceros.Baker
             }
             if (!_Content.TryGetValue(doc, out var tuple))
                 _Content.Add(doc, tuple = (ModelContentTracking.CollectTrackedContent(doc), new HashSet<Guid>()));
-            if (!tuple.Content.TryGetValue(_AuthorityId, out var tree3))
+            if (!tuple.Content.TryGetValue(_AuthorityId, out var entry))
                 return null;
             // The tuple is a value type, so the Pulled flag has to be written back into the
             // dictionary. Setting it only on the local copy would be lost.
-            if (!tree3.Pulled)
+            if (!entry.Pulled)
             {
-                tree3.Pulled = true;
-                tuple.Content[_AuthorityId] = tree3;
+                entry.Pulled = true;
+                tuple.Content[_AuthorityId] = entry;
             }
-            return tree3.Contents;
+            return entry.Contents;
         }
 
         private IEnumerable<object> TrackedContent(RhinoDoc document)

@@ -209,16 +209,16 @@ namespace IOComponents.Rhinoceros.Render
 
       if (texture != null)
       {
-        var paramIndex2 = 0;
+        var outputIndex = 0;
         // The texture output is null unless a texture or name was supplied, but the remaining
         // outputs are still set from the texture.
-        TrySetData(DA, Outputs[paramIndex2++].Param.Name, () => valid ? texture : null);
-        TrySetData(DA, Outputs[paramIndex2++].Param.Name, () => texture.Name);
-        TrySetData(DA, Outputs[paramIndex2++].Param.Name, () => texture.GetTextureSlot("color-one"));
+        TrySetData(DA, Outputs[outputIndex++].Param.Name, () => valid ? texture : null);
+        TrySetData(DA, Outputs[outputIndex++].Param.Name, () => texture.Name);
+        TrySetData(DA, Outputs[outputIndex++].Param.Name, () => texture.GetTextureSlot("color-one"));
         // The field keys here must stay identical to the ones written above, or the outputs will
         // not reflect the edits.
-        TrySetData(DA, Outputs[paramIndex2++].Param.Name, () => texture.GetFieldValue<bool>("super-sample"));
-        TrySetData(DA, Outputs[paramIndex2++].Param.Name, () => texture.GetFieldValue<bool>("use-object-color"));
+        TrySetData(DA, Outputs[outputIndex++].Param.Name, () => texture.GetFieldValue<bool>("super-sample"));
+        TrySetData(DA, Outputs[outputIndex++].Param.Name, () => texture.GetFieldValue<bool>("use-object-color"));
       }
     }
   }
