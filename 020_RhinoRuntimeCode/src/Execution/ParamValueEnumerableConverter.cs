@@ -47,9 +47,9 @@ public abstract class ParamValueEnumerableConverter : ParamValueCollectionConver
 					{
 						list.Add(current);
 					}
-					else if (_hasConverter && _itemConverter.Cast(direction, current, out var target2))
+					else if (_hasConverter && _itemConverter.Cast(direction, current, out var convertedItem))
 					{
-						list.Add(target2);
+						list.Add(convertedItem);
 					}
 					else
 					{
