@@ -242,10 +242,10 @@ namespace Rhino.Runtime.Code.Serialization.Json
       var name = value.ToString();
       // Looks up the enum member by its ToString text. Combined flags or undefined numeric values
       // give a name with no matching field, so that text is written as is.
-      var flag = typeof(T).GetField(name);
-      if(flag is not null)
+      var field = typeof(T).GetField(name);
+      if(field is not null)
       {
-        var attrib = flag.GetCustomAttribute<EnumValueNameAttribute>();
+        var attrib = field.GetCustomAttribute<EnumValueNameAttribute>();
         if(attrib is not null)
         {
           // EnumValueNameAttribute overrides the member name in the JSON output.
