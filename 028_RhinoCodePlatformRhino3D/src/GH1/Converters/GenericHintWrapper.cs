@@ -38,10 +38,10 @@ namespace RhinoCodePlatform.Rhino3D.GH1.Converters
       // The family forms the identity suffix, so "rhino" gives "teltera.gh1.rhino".
       Id = new ParamConverterIdentity(id, name, "teltera.gh1." + family);
 
-      var gik = new TParam();
+      var param = new TParam();
       Category = category;
-      Image = ConverterUtils.GetParamImage(gik, icon);
-      Description = ConverterUtils.GetParamDescription(gik);
+      Image = ConverterUtils.GetParamImage(param, icon);
+      Description = ConverterUtils.GetParamDescription(param);
 
       TargetType = new ParamType(typeof(TType));
       TypeName = TargetType.Name;
