@@ -375,15 +375,15 @@ namespace IOComponents.Rhinoceros.Drafting
       if (linetype == null)
         return;
       int outIndex = 0;
-      this.TrySetData<ModelLinetype>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, (Func<ModelLinetype>) (() => linetype));
+      this.TrySetData<ModelLinetype>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () => linetype);
       // Outputs are read from the resulting linetype, so they show the values after every edit and
       // default.
-      this.TrySetData<ModelContentName>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, (Func<ModelContentName>) (() => linetype.Name));
+      this.TrySetData<ModelContentName>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () => linetype.Name);
       this.TrySetDataList<double>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, (Func<IEnumerable<double>>) (() => linetype.Segments));
-      this.TrySetData<LineCapStyle?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, (Func<LineCapStyle?>) (() => linetype.CapStyle));
-      this.TrySetData<LineJoinStyle?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, (Func<LineJoinStyle?>) (() => linetype.JoinStyle));
-      this.TrySetData<double?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, (Func<double?>) (() => linetype.Width));
-      this.TrySetData<ModelUnitSystem.Value?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, (Func<ModelUnitSystem.Value?>) (() => linetype.WidthUnits));
+      this.TrySetData<LineCapStyle?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () => linetype.CapStyle);
+      this.TrySetData<LineJoinStyle?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () => linetype.JoinStyle);
+      this.TrySetData<double?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () => linetype.Width);
+      this.TrySetData<ModelUnitSystem.Value?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () => linetype.WidthUnits);
       // Taper points store the width in Y, matching how the points are built above.
       this.TrySetDataList<double>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, (Func<IEnumerable<double>>) (() =>
       {
@@ -396,7 +396,7 @@ namespace IOComponents.Rhinoceros.Drafting
         var taperPoints = linetype.TaperPoints;
         return taperPoints == null ? (IEnumerable<double>) null : taperPoints.Select<Rhino.Geometry.Point2d, double>((Func<Rhino.Geometry.Point2d, double>) (x => x.X));
       }));
-      this.TrySetData<DisplayScalingStyle?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, (Func<DisplayScalingStyle?>) (() => linetype.ScalingStyle));
+      this.TrySetData<DisplayScalingStyle?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () => linetype.ScalingStyle);
     }
   }
 }

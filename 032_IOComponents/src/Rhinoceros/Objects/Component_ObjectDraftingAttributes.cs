@@ -187,12 +187,12 @@ namespace IOComponents.Rhinoceros.Objects
       int outputIndex = 0;
       // Output order must match the outputs array, since names are looked up by the same running
       // index.
-      this.TrySetData<Grasshopper.Rhinoceros.Drafting.ObjectDrafting.Attributes>(DA, Component_ObjectDraftingAttributes.outputs[outputIndex++].Param.Name, (Func<Grasshopper.Rhinoceros.Drafting.ObjectDrafting.Attributes>) (() => attributes));
-      this.TrySetData<Grasshopper.Rhinoceros.Drafting.ObjectDraftingLinetype.Value?>(DA, Component_ObjectDraftingAttributes.outputs[outputIndex++].Param.Name, (Func<Grasshopper.Rhinoceros.Drafting.ObjectDraftingLinetype.Value?>) (() => attributes.Linetype));
-      this.TrySetData<double?>(DA, Component_ObjectDraftingAttributes.outputs[outputIndex++].Param.Name, (Func<double?>) (() => attributes.LineScale));
-      this.TrySetData<Grasshopper.Rhinoceros.Drafting.ObjectDraftingColor.Value?>(DA, Component_ObjectDraftingAttributes.outputs[outputIndex++].Param.Name, (Func<Grasshopper.Rhinoceros.Drafting.ObjectDraftingColor.Value?>) (() => attributes.Color));
-      this.TrySetData<Grasshopper.Rhinoceros.Drafting.ObjectDraftingLineWidth.Value?>(DA, Component_ObjectDraftingAttributes.outputs[outputIndex++].Param.Name, (Func<Grasshopper.Rhinoceros.Drafting.ObjectDraftingLineWidth.Value?>) (() => attributes.LineWidth));
-      this.TrySetData<int?>(DA, Component_ObjectDraftingAttributes.outputs[outputIndex++].Param.Name, (Func<int?>) (() => attributes.Order));
+      this.TrySetData<Grasshopper.Rhinoceros.Drafting.ObjectDrafting.Attributes>(DA, Component_ObjectDraftingAttributes.outputs[outputIndex++].Param.Name, () => attributes);
+      this.TrySetData<Grasshopper.Rhinoceros.Drafting.ObjectDraftingLinetype.Value?>(DA, Component_ObjectDraftingAttributes.outputs[outputIndex++].Param.Name, () => attributes.Linetype);
+      this.TrySetData<double?>(DA, Component_ObjectDraftingAttributes.outputs[outputIndex++].Param.Name, () => attributes.LineScale);
+      this.TrySetData<Grasshopper.Rhinoceros.Drafting.ObjectDraftingColor.Value?>(DA, Component_ObjectDraftingAttributes.outputs[outputIndex++].Param.Name, () => attributes.Color);
+      this.TrySetData<Grasshopper.Rhinoceros.Drafting.ObjectDraftingLineWidth.Value?>(DA, Component_ObjectDraftingAttributes.outputs[outputIndex++].Param.Name, () => attributes.LineWidth);
+      this.TrySetData<int?>(DA, Component_ObjectDraftingAttributes.outputs[outputIndex++].Param.Name, () => attributes.Order);
     }
   }
 }

@@ -131,10 +131,10 @@ namespace IOComponents.Rhinoceros.Objects
       int outputIndex = 0;
       // The object is passed on as attributes converted back to model data; the viewport and
       // display mode inputs are read but never affect it.
-      this.TrySetData<Grasshopper.Rhinoceros.ModelData>(DA, Component_ObjectViewportOverrides.outputs[outputIndex++].Param.Name, (Func<Grasshopper.Rhinoceros.ModelData>) (() => attributes.ToModelData()));
+      this.TrySetData<Grasshopper.Rhinoceros.ModelData>(DA, Component_ObjectViewportOverrides.outputs[outputIndex++].Param.Name, () => attributes.ToModelData());
       // Viewport and display mode outputs are always null, whatever was supplied on the inputs.
-      this.TrySetData<Grasshopper.Rhinoceros.Display.ModelViewport>(DA, Component_ObjectViewportOverrides.outputs[outputIndex++].Param.Name, (Func<Grasshopper.Rhinoceros.Display.ModelViewport>) (() => (Grasshopper.Rhinoceros.Display.ModelViewport) null));
-      this.TrySetData<Grasshopper.Rhinoceros.Display.ModelDisplayMode>(DA, Component_ObjectViewportOverrides.outputs[outputIndex++].Param.Name, (Func<Grasshopper.Rhinoceros.Display.ModelDisplayMode>) (() => (Grasshopper.Rhinoceros.Display.ModelDisplayMode) null));
+      this.TrySetData<Grasshopper.Rhinoceros.Display.ModelViewport>(DA, Component_ObjectViewportOverrides.outputs[outputIndex++].Param.Name, () => (Grasshopper.Rhinoceros.Display.ModelViewport) null);
+      this.TrySetData<Grasshopper.Rhinoceros.Display.ModelDisplayMode>(DA, Component_ObjectViewportOverrides.outputs[outputIndex++].Param.Name, () => (Grasshopper.Rhinoceros.Display.ModelDisplayMode) null);
     }
   }
 }
