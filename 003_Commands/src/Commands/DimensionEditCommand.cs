@@ -1,116 +1,146 @@
-using Eto.Forms;
-
+using System;
 using Rhino;
 using Rhino.Commands;
 using Rhino.DocObjects;
 using Rhino.Geometry;
-using Rhino.Input;
-using Rhino.Input.Custom;
 using Rhino.UI;
+using Rhino.Input;
+using Rhino.UI.ViewModels;
 using Rhino.UI.Controls;
 using Rhino.UI.Forms;
-using Rhino.UI.ViewModels;
-
-#pragma warning disable 1591
+using Eto.Drawing;
 
 namespace Commands.Commands
 {
-    /// <summary>
-    /// Each subclass supplies only the prompt, title, help page, and its own view models and
-    /// panels; the shared editing flow lives in DimensionEditCommand.
-    /// </summary>
-    [CommandStyle(Style.ScriptRunner)]
-    public class LinearDimensionEditCommand : DimensionEditCommand<LinearDimensionObject, LinearDimension>
-    {
-        public override string EnglishName => LOC.COMMANDNAME("LinearDimensionEdit");
-        protected override string CommandPrompt => Localization.LocalizeString("Linear Dimension to Edit", 8);
-        protected override string DialogTitle => Localization.LocalizeString("Edit Linear Dimension", 642);
-        internal override AnnotationViewModel AnnotationViewModel(RhinoDoc doc, LinearDimensionObject[] ay)
-        {
-            // Each dimension type pairs a view model with a panel of the same type; mixing types
-            // between these overrides would break the dialog.
-            return new LinearDimensionViewModel(0U, doc, ay, Cep.Edit);
-        }
-        internal override AnnotationPanel AnnotationPanel => new LinearDimensionPanel(false);
-        internal override AnnotationV9ViewModel AnnotationV9ViewModel(RhinoDoc doc, LinearDimensionObject[] ay)
-        {
-            return new LinearDimensionV9ViewModel(0U, doc, ay, Cep.Edit);
-        }
-        internal override AnnotationV9Panel AnnotationV9Panel => new LinearDimensionV9Panel(false);
-
-        protected override string HelpLink => "commands/dim.htm";
-    }
-    [CommandStyle(Style.ScriptRunner)]
-    public class AngularDimensionEditCommand : DimensionEditCommand<AngularDimensionObject, AngularDimension>
-    {
-        public override string EnglishName => LOC.COMMANDNAME("AngularDimensionEdit");
-        protected override string CommandPrompt => Localization.LocalizeString("Angular Dimension to Edit", 643);
-        protected override string DialogTitle => Localization.LocalizeString("Edit Angular Dimension", 644);
-        internal override AnnotationViewModel AnnotationViewModel(RhinoDoc doc, AngularDimensionObject[] ay)
-        {
-            return new AngularDimensionViewModel(0U, doc, ay, Cep.Edit);
-        }
-        internal override AnnotationPanel AnnotationPanel => new AngularDimensionPanel(false);
-        internal override AnnotationV9ViewModel AnnotationV9ViewModel(RhinoDoc doc, AngularDimensionObject[] ay)
-        {
-            return new AngularDimensionV9ViewModel(0U, doc, ay, Cep.Edit);
-        }
-        internal override AnnotationV9Panel AnnotationV9Panel => new AngularDimensionV9Panel(false);
-
-        protected override string HelpLink => "commands/dimangle.htm";
-    }
-    [CommandStyle(Style.ScriptRunner)]
-    public class OrdinateDimensionEditCommand : DimensionEditCommand<OrdinateDimensionObject, OrdinateDimension>
-    {
-        public override string EnglishName => LOC.COMMANDNAME("OrdinateDimensionEdit");
-        protected override string CommandPrompt => Localization.LocalizeString("Ordinate Dimension to Edit", 645);
-        protected override string DialogTitle => Localization.LocalizeString("Edit Ordinate Dimension", 704);
-        internal override AnnotationViewModel AnnotationViewModel(RhinoDoc doc, OrdinateDimensionObject[] ay)
-        {
-            return new OrdinateDimensionViewModel(0U, doc, ay, Cep.Edit);
-        }
-        internal override AnnotationPanel AnnotationPanel => new OrdinateDimensionPanel(false);
-        internal override AnnotationV9ViewModel AnnotationV9ViewModel(RhinoDoc doc, OrdinateDimensionObject[] ay)
-        {
-            return new OrdinateDimensionV9ViewModel(0U, doc, ay, Cep.Edit);
-        }
-        internal override AnnotationV9Panel AnnotationV9Panel => new OrdinateDimensionV9Panel(false);
-        protected override string HelpLink => "commands/dimordinate.htm";
-    }
-    [CommandStyle(Style.ScriptRunner)]
-    public class RadialDimensionEditCommand : DimensionEditCommand<RadialDimensionObject, RadialDimension>
-    {
-        public override string EnglishName => LOC.COMMANDNAME("RadialDimensionEdit");
-        protected override string CommandPrompt => Localization.LocalizeString("Radial Dimension to Edit", 705);
-        protected override string DialogTitle => Localization.LocalizeString("Edit Radial Dimension", 706);
-        internal override AnnotationViewModel AnnotationViewModel(RhinoDoc doc, RadialDimensionObject[] ay)
-        {
-            return new RadialDimensionViewModel(0U, doc, ay, Cep.Edit);
-        }
-        internal override AnnotationPanel AnnotationPanel => new RadialDimensionPanel(false);
-        internal override AnnotationV9ViewModel AnnotationV9ViewModel(RhinoDoc doc, RadialDimensionObject[] ay)
-        {
-            return new RadialDimensionV9ViewModel(0U, doc, ay, Cep.Edit);
-        }
-        internal override AnnotationV9Panel AnnotationV9Panel => new RadialDimensionV9Panel(false);
-        protected override string HelpLink => "commands/dimradius.htm";
-    }
+  /// <summary>
+  /// Base for commands that pick one annotation of type TGeometry owned by a TObject and edit it in
+  /// a modal dialog; subclasses supply the prompt, title, help link, view models and panels.
+  /// </summary>
+  public abstract class DimensionEditCommand<TObject, TGeometry> : Command
+    where TObject : RhinoObject
+    where TGeometry : AnnotationBase
+  {
+    protected abstract string CommandPrompt { get; }
+    protected abstract string DialogTitle { get; }
+    protected abstract string HelpLink { get; }
 
     /// <summary>
-    /// Restricts picking to objects whose runtime type is TObject and whose geometry is TGeometry,
-    /// so a linear edit cannot pick an angular dimension.
+    /// Legacy view model and panel; used only by RunCommandLegacy, which RunCommand never calls.
     /// </summary>
-    public class DimensionGetObject<TObject, TGeometry> : GetObject where TObject:RhinoObject where TGeometry : AnnotationBase
+    internal abstract AnnotationViewModel AnnotationViewModel(RhinoDoc doc, TObject[] ay);
+    internal abstract AnnotationPanel AnnotationPanel { get; }
+
+    internal abstract AnnotationV9ViewModel AnnotationV9ViewModel(RhinoDoc doc, TObject[] ay);
+    internal abstract AnnotationV9Panel AnnotationV9Panel { get; }
+
+    /// <summary>
+    /// Always routes to the V9 dialog.
+    /// </summary>
+    protected override Result RunCommand(RhinoDoc doc, RunMode mode)
     {
-        #region Methods
-
-        public override bool CustomGeometryFilter(RhinoObject rhObject, GeometryBase geometry, ComponentIndex componentIndex)
-        {
-            // Both checks must pass before the base filter runs.
-            if ((rhObject as TObject) == null || (geometry as TGeometry) == null) { return false; }
-            return base.CustomGeometryFilter(rhObject, geometry, componentIndex);
-        }
-
-        #endregion
+      return RunCommandV9(doc, mode);
     }
+
+    Result RunCommandV9(RhinoDoc doc, RunMode mode)
+    {
+      var go = new DimensionGetObject<TObject, TGeometry>();
+      go.SetCommandPrompt(CommandPrompt);
+      go.GeometryFilter = ObjectType.Annotation;
+      switch (go.Get())
+      {
+        case GetResult.Cancel:
+          return Result.Cancel;
+        case GetResult.Object:
+          ObjRef objref = go.Object(0);
+          if (objref == null)
+            return Result.Failure;
+
+          // The pick filter is the whole annotation type, so the object may not be a TObject; a
+          // mismatch fails rather than opening the wrong editor.
+          TObject rh_object = objref.Object() as TObject;
+          if (null == rh_object)
+            return Result.Failure;
+
+          TGeometry annotation = rh_object.Geometry as TGeometry;
+          if (null == annotation)
+            return Result.Failure;
+
+          // The view model takes an array, but this command only ever passes the single picked
+          // object.
+          var ay = new TObject[] { rh_object };
+          var vm = AnnotationV9ViewModel(doc, ay);
+          var panel = AnnotationV9Panel;
+          panel.SetDataContext(vm);
+
+          var win = new CommandDialog { Title = DialogTitle, Content = panel };
+
+          // Sizing runs after the panel is set as content so the dialog fits the bound panel.
+          panel.SizeDialogToContent(win);
+          win.AbortButton.Text = Localization.LocalizeString("Close", 82);
+          win.HelpButtonClick += (sender, args) => RhinoHelp.Show(HelpLink);
+          // Text is committed once when the dialog closes, whichever button closed it.
+          win.Closed += (sender, args) => vm.CommitTextString();
+          var rc = win.ShowModal(RhinoEtoApp.MainWindow);
+          // Redraw after the modal returns so any committed text change shows in the views.
+          doc.Views.Redraw();
+          return rc;
+
+        default:
+          return Result.Failure;
+      }
+    }
+
+    Result RunCommandLegacy(RhinoDoc doc, RunMode mode)
+    {
+      var go = new DimensionGetObject<TObject, TGeometry>();
+      go.SetCommandPrompt(CommandPrompt);
+      go.GeometryFilter = ObjectType.Annotation;
+      switch (go.Get())
+      {
+        case GetResult.Cancel:
+          return Result.Cancel;
+        case GetResult.Object:
+          ObjRef objref = go.Object(0);
+          if (objref == null)
+            return Result.Failure;
+
+          TObject rh_object = objref.Object() as TObject;
+          if (null == rh_object)
+            return Result.Failure;
+
+          TGeometry annotation = rh_object.Geometry as TGeometry;
+          if (null == annotation)
+            return Result.Failure;
+
+          var ay = new TObject[] { rh_object };
+          var vm = AnnotationViewModel(doc, ay);
+          var panel = AnnotationPanel;
+          panel.SetDataContext(vm);
+
+          var win = new CommandDialog
+          {
+            Title = DialogTitle,
+            MinimumSize = new Size(425,620),
+            Resizable = true,
+            Content = panel
+          };
+
+          win.AbortButton.Text = Localization.LocalizeString("Close", 82);
+          win.HelpButtonClick += (sender, args) => RhinoHelp.Show(HelpLink);
+          // An empty or whitespace-only text turns the result into Cancel, so the command does not
+          // report success for a blank edit.
+          win.Closed += (sender, args) =>
+          {
+            if (string.IsNullOrWhiteSpace(vm.TextString))
+              win.Result = Result.Cancel;
+          };
+
+          var rc = win.ShowModal(RhinoEtoApp.MainWindow);
+          doc.Views.Redraw();
+          return rc;
+        default:
+          return Result.Failure;
+      }
+    }
+  }
 }
