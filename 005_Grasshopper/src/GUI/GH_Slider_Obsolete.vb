@@ -140,8 +140,7 @@ Namespace Grasshopper.GUI
       Dim d As Double = Value
       ' The parameter is not clamped. Value and ValueF accept anything, so a value outside
       ' Min..Max places the grip past the rail ends.
-      Dim param As Double = (d - Min) / (Max - Min)
-      Return param
+      Return (d - Min) / (Max - Min)
     End Function
     Private Function ComputeGrip() As Rectangle
       Dim domain As Rectangle = ClientRectangle

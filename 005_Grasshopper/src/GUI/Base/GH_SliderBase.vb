@@ -838,8 +838,7 @@ Namespace Grasshopper.GUI.Base
       End If
       ' The mask goes through String.Format, so it must use {0} for the number and double any
       ' literal braces. The number itself follows the current culture.
-      Dim formatted As String = String.Format(mask, inner)
-      Return formatted
+      Return String.Format(mask, inner)
     End Function
     Private Sub ClearDisplayCache()
       m_gripWidth = -1

@@ -258,8 +258,7 @@ Public NotInheritable Class ModelRenderSkylight : Inherits ModelContent
       ' Only the fixed default id resolves; any other reference returns Nothing.
       If reference.ContentId <> [Default].Id Then Return Nothing
 
-      Dim result = CType(ModelRenderSkylight.Attributes.From(reference.Document), ModelRenderSkylight)
-      Return result
+      Return CType(ModelRenderSkylight.Attributes.From(reference.Document), ModelRenderSkylight)
     End Function
 
     Protected Overrides Function SubPushContent(modelContent As ModelRenderSkylight, context As PushContentContext, ByRef externalId As String) As Boolean

@@ -43,8 +43,7 @@ Namespace Grasshopper.Rhinoceros.Display.Params
     End Sub
 
     Protected Overrides Function PreferredCast(ByVal data As Object) As ItemDisplayColor
-      Dim result = ItemDisplayColor.Cast(data)
-      Return result
+      Return ItemDisplayColor.Cast(data)
     End Function
     Protected Overrides Function Prompt_Singular(ByRef value As ItemDisplayColor) As GH_GetterResult
       ' Needs an open Rhino document, otherwise the prompt cancels.

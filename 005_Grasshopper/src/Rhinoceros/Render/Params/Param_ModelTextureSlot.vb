@@ -51,8 +51,7 @@ Namespace Grasshopper.Rhinoceros.Render.Params
     ''' All conversion rules live in ModelTextureSlot.Cast.
     ''' </summary>
     Protected Overrides Function PreferredCast(ByVal data As Object) As ModelTextureSlot
-      Dim ghT As ModelTextureSlot = ModelTextureSlot.Cast(data)
-      Return ghT
+      Return ModelTextureSlot.Cast(data)
     End Function
 
 

@@ -42,8 +42,7 @@ Namespace Grasshopper.Rhinoceros.Render.Params
     ''' Conversion rules live in ObjectRender.Cast.
     ''' </summary>
     Protected Overrides Function PreferredCast(ByVal data As Object) As ObjectRender
-      Dim data_type = ObjectRender.Cast(data)
-      Return data_type
+      Return ObjectRender.Cast(data)
     End Function
 
   End Class
