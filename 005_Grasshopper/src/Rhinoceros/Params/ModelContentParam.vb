@@ -157,16 +157,16 @@ Namespace Grasshopper.Rhinoceros.Params
     #Region "form context menu"
     Public Overrides ReadOnly Property StateTags As GH_StateTagList
       Get
-        Dim wtf = MyBase.StateTags
+        Dim tags = MyBase.StateTags
 
         If Kind = GH_ParamKind.output Then
           ' The tag is shown only when ExpireOnChange is explicitly True.
           If ExpireOnChange.GetValueOrDefault Then
-            wtf.Add(New GH_StateTag_Synchronize())
+            tags.Add(New GH_StateTag_Synchronize())
           End If
         End If
 
-        Return wtf
+        Return tags
       End Get
     End Property
 
