@@ -17,7 +17,7 @@ Public NotInheritable Class Utility
   ''' Fallbacks used only while no Rhino document is active. The angle value is kept in degrees, the
   ''' unit DocumentAngleTolerance returns.
   ''' </summary>
-  Private Shared _angleToleranceDegrees As Double = Rhino.RhinoMath.ToDegrees(0.017453292519943295)
+  Private Shared _angleToleranceDegrees As Double = Rhino.RhinoMath.ToDegrees(Rhino.RhinoMath.DefaultAngleTolerance)
   Private Shared _modelUnits As String = Rhino.UnitSystem.Millimeters.ToString()
   Private Sub New()
     'No objects are created from this static class

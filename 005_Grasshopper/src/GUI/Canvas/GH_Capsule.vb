@@ -14,7 +14,7 @@ Public Class GH_Capsule
 
 #Region " Members "
   ''' <summary>
-  ''' The factory overloads pass the literals 3 and 8, which match these constants.
+  ''' The factory overloads pass these constants.
   ''' </summary>
   Public Const DefaultHighlight As Integer = 8
   Public Const DefaultRadius As Integer = 3
@@ -23,10 +23,10 @@ Public Class GH_Capsule
   ''' Corner radii in clockwise order from the top left, index 0 to 3. CreateCapsule clamps them to
   ''' zero or more.
   ''' </summary>
-  Friend m_radius0 As Integer = 3
-  Friend m_radius1 As Integer = 3
-  Friend m_radius2 As Integer = 3
-  Friend m_radius3 As Integer = 3
+  Friend m_radius0 As Integer = DefaultRadius
+  Friend m_radius1 As Integer = DefaultRadius
+  Friend m_radius2 As Integer = DefaultRadius
+  Friend m_radius3 As Integer = DefaultRadius
   Friend m_box As Rectangle
   ''' <summary>
   ''' Equals m_box unless a text factory supplies a separate text box.
@@ -34,7 +34,7 @@ Public Class GH_Capsule
   Friend m_boxText As Rectangle
   Friend m_jaggedLeft As Boolean = False
   Friend m_jaggedRight As Boolean = False
-  Friend m_highlight As Integer = 8
+  Friend m_highlight As Integer = DefaultHighlight
   Friend m_palette As GH_Palette = GH_Palette.White
   Friend m_font As Font
   Friend m_text As String
@@ -87,7 +87,7 @@ Public Class GH_Capsule
   ''' <param name="palette">GDI+ style palette.</param>
   ''' <returns>A rendering capsule. The font property is set to Nothing.</returns>
   Public Shared Function CreateCapsule(ByVal box As Rectangle, ByVal palette As GH_Palette) As GH_Capsule
-    Return CreateCapsule(box, palette, 3, 8)
+    Return CreateCapsule(box, palette, DefaultRadius, DefaultHighlight)
   End Function
   ''' <summary>
   ''' Creates a capsule for fully customized rendering of items.
@@ -227,7 +227,7 @@ Public Class GH_Capsule
   ''' <returns>A rendering capsule.</returns>
   Public Shared Function CreateTextCapsule(ByVal box As Rectangle, ByVal textbox As Rectangle, ByVal palette As GH_Palette, ByVal text As String, ByVal font As Font) As GH_Capsule
     ' Horizontal centre, radius 3 and highlight 8, the same as the defaults.
-    Return CreateTextCapsule(box, textbox, palette, text, font, GH_Orientation.horizontal_center, 3, 8)
+    Return CreateTextCapsule(box, textbox, palette, text, font, GH_Orientation.horizontal_center, DefaultRadius, DefaultHighlight)
   End Function
   ''' <summary>
   ''' Creates a capsule for fully customized rendering of text items.
@@ -272,7 +272,7 @@ Public Class GH_Capsule
   ''' <param name="orientation">Test orientation.</param>
   ''' <returns>A rendering capsule.</returns>
   Public Shared Function CreateTextCapsule(ByVal box As Rectangle, ByVal textbox As Rectangle, ByVal palette As GH_Palette, ByVal text As String, ByVal font As Font, ByVal orientation As GH_Orientation) As GH_Capsule
-    Return CreateTextCapsule(box, textbox, palette, text, font, orientation, 3, 8)
+    Return CreateTextCapsule(box, textbox, palette, text, font, orientation, DefaultRadius, DefaultHighlight)
   End Function
   ''' <summary>
   ''' Creates a capsule for fully customized rendering of text items.
