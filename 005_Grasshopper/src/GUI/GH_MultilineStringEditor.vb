@@ -353,9 +353,7 @@ Public Class GH_MultilineStringEditor
 
         ' The result is the caret's line and is not bounded by m_values.Count.
         Dim sel As Integer = txtLines.SelectionStart
-        Dim ind As Integer = LineFromCharIndex(sel)
-
-        Return ind
+        Return LineFromCharIndex(sel)
       Catch ex As Exception
         Return -1
       End Try

@@ -120,9 +120,7 @@ Namespace Grasshopper.GUI.Widgets
     End Function
     Public Overridable Function CanvasLocation(vp As GUI.Canvas.GH_Viewport) As PointF
       Dim ll As Point = ControlLocation(vp)
-      Dim ul As PointF = vp.UnprojectPoint(ll)
-
-      Return ul
+      Return vp.UnprojectPoint(ll)
     End Function
 
     Public Overrides Sub Render(canvas As GUI.Canvas.GH_Canvas)

@@ -565,9 +565,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
         End If
 
         Dim f = res.Where(Function(x) Not String.IsNullOrWhiteSpace(x)).Select(Function(x) "  " & x)
-        Dim tmp = String.Join(Environment.NewLine, f)
-
-        Return tmp
+        Return String.Join(Environment.NewLine, f)
       End Function
 
 #Region "SectionStyle Properties"
