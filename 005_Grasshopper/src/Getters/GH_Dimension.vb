@@ -106,13 +106,13 @@ Friend Class GH_DimensionGetter
           If GH_Convert.ToGHDimension_Primary(Of GooType)(geoBase, gooValue) Then
             ' This check keeps a Nothing result out of the list.
             If TypeOf gooValue Is GooType Then
-              list.Add(DirectCast(gooValue, GooType))
+              list.Add(gooValue)
             End If
           End If
         Else
           If GH_Convert.ToGHDimension_Secondary(Of GooType, RhinoObjectType)(rhObject.ObjectId, gooValue) Then
             If TypeOf gooValue Is GooType Then
-              list.Add(DirectCast(gooValue, GooType))
+              list.Add(gooValue)
             End If
           End If
         End If
