@@ -116,9 +116,9 @@ Public NotInheritable Class Param_ModelAnnotationStyle
     For Each record As DimensionStyle In doc.DimStyles
       ' Deleted styles and styles marked as references are not offered.
       If record.IsDeleted OrElse record.IsReference Then Continue For
-      Dim FI = New ModelAnnotationStyle(record.Id)
-      ModelContentExtension.PullReference(FI, doc)
-      listBox.Items.Add(FI)
+      Dim referenced = New ModelAnnotationStyle(record.Id)
+      ModelContentExtension.PullReference(referenced, doc)
+      listBox.Items.Add(referenced)
     Next
 
     For Each material As ModelAnnotationStyle In SelectedContent(listBox.Items.OfType(Of ModelAnnotationStyle)())
