@@ -860,8 +860,8 @@ Namespace Grasshopper.GUI
       Dim topCol = System.Drawing.Color.FromArgb(alpha, 255, 155, 0)
       ' The glare alpha follows alpha, so 255 gives 200. Glare that would be barely visible is
       ' skipped.
-      Dim bearOn = System.Drawing.Color.FromArgb(System.Convert.ToInt32(alpha / 255.0 * 200.0), Color.White)
-      Dim bearOff = System.Drawing.Color.FromArgb(0, System.Drawing.Color.White)
+      Dim glareOn = System.Drawing.Color.FromArgb(System.Convert.ToInt32(alpha / 255.0 * 200.0), Color.White)
+      Dim glareOff = System.Drawing.Color.FromArgb(0, System.Drawing.Color.White)
 
       ' Both ends of the gradient use the same colour, so the fill is solid.
       Dim fill As New LinearGradientBrush(bounds, topCol, topCol, LinearGradientMode.Vertical)
@@ -869,19 +869,19 @@ Namespace Grasshopper.GUI
       graphics.FillPath(fill, outline)
       fill.Dispose()
 
-      If bearOn.A > 5 Then
-        Dim bearBnds = bounds
+      If glareOn.A > 5 Then
+        Dim glareBnds = bounds
         ' The glare gradient box is 5 units shorter than the icon bounds.
-        bearBnds.Height -= 5.0F
-        Dim bear = New LinearGradientBrush(bearBnds, bearOn, bearOff, LinearGradientMode.Vertical)
-        bear.WrapMode = WrapMode.TileFlipXY
-        Dim bearPen = New Pen(bear, 3.0F)
+        glareBnds.Height -= 5.0F
+        Dim glare = New LinearGradientBrush(glareBnds, glareOn, glareOff, LinearGradientMode.Vertical)
+        glare.WrapMode = WrapMode.TileFlipXY
+        Dim glarePen = New Pen(glare, 3.0F)
         ' Only the half of the 3-unit pen from 0.5 to 1 is drawn, a 1.5-unit band along the
         ' outline.
-        bearPen.CompoundArray = New Single() {0.5F, 1.0F}
-        graphics.DrawPath(bearPen, outline)
-        bearPen.Dispose()
-        bear.Dispose()
+        glarePen.CompoundArray = New Single() {0.5F, 1.0F}
+        graphics.DrawPath(glarePen, outline)
+        glarePen.Dispose()
+        glare.Dispose()
       End If
 
       ' The black outline is drawn last so it stays on top of the glare.
@@ -927,13 +927,13 @@ Namespace Grasshopper.GUI
     Public Shared Sub RenderRoundBar(graphics As Graphics, rec As RectangleF, colour As Color)
       Dim topCol = ScaleColour(colour, 1.4)
       Dim botCol = ScaleColour(colour, 0.6)
-      Dim bearOn = Color.FromArgb(150, Color.White)
-      Dim bearOff = Color.FromArgb(100, Color.White)
+      Dim glareOn = Color.FromArgb(150, Color.White)
+      Dim glareOff = Color.FromArgb(100, Color.White)
 
       ' botRec covers the upper half of the bar and holds the glare.
       Dim botRec As New RectangleF(rec.X, rec.Y, rec.Width, rec.Height * 0.5F)
       Dim fill As New Drawing2D.LinearGradientBrush(rec, topCol, botCol, LinearGradientMode.Vertical)
-      Dim glare As New Drawing2D.LinearGradientBrush(botRec, bearOn, bearOff, LinearGradientMode.Vertical)
+      Dim glare As New Drawing2D.LinearGradientBrush(botRec, glareOn, glareOff, LinearGradientMode.Vertical)
 
       fill.WrapMode = WrapMode.TileFlipXY
       glare.WrapMode = WrapMode.TileFlipXY
