@@ -303,10 +303,10 @@ Namespace Grasshopper.GUI
     Friend Shared Sub RenderSolidBackground(graphics As Graphics, area As RectangleF, alpha As Integer, color As Color)
       ' Only non-opaque colours get the checkerboard underneath, so transparency stays visible.
       If color.A <> 255 Then RenderCheckerBackground(graphics, area, alpha)
-      Dim peg = alpha / 255.0F
+      Dim alphaFactor = alpha / 255.0F
       ' The colour's own alpha is scaled by alpha. Example: A=200 with alpha=128 gives
       ' CInt(200*0.502) = 100.
-      Using brush = New SolidBrush(color.FromArgb(CInt(color.A * peg), color))
+      Using brush = New SolidBrush(color.FromArgb(CInt(color.A * alphaFactor), color))
         graphics.FillRectangle(brush, area)
       End Using
     End Sub
@@ -780,15 +780,15 @@ Namespace Grasshopper.GUI
       ' white band with a black edge over it. The black triangle fills the cut corner at the
       ' bottom right.
       Dim upper As Pen = New Pen(System.Drawing.Color.White, Global_Proc.UiAdjust((scale * 4.0F)))
-      Dim restricted As Pen = New Pen(System.Drawing.Color.Black, Global_Proc.UiAdjust((scale * 2.0F)))
+      Dim edge As Pen = New Pen(System.Drawing.Color.Black, Global_Proc.UiAdjust((scale * 2.0F)))
       Dim cachedClip As GraphicsState = g.Save
       g.SetClip(rec)
       g.DrawPolygon(upper, polps)
       g.FillPolygon(Brushes.Black, New PointF() {polps(2), polps(3), New Drawing.Point(rec.Right, rec.Bottom)})
-      g.DrawPolygon(restricted, polps)
+      g.DrawPolygon(edge, polps)
       g.Restore(cachedClip)
       upper.Dispose()
-      restricted.Dispose()
+      edge.Dispose()
 
     End Sub
 

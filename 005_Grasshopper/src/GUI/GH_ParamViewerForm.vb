@@ -331,7 +331,7 @@ Public Class GH_ParamViewerForm
     If (Parameter IsNot Nothing) Then
       ghCanvas.Graphics.DrawRectangle(Pens.Black, prjTarget)
 
-      Dim noodle As New Pen(Color.Black, 3.0F)
+      Dim bracketPen As New Pen(Color.Black, 3.0F)
       ' Corner brackets sit 4 px outside the box with 6 px arms, for example a box at left 100,
       ' top 50 gives a top-left bracket from (102,46) to (96,46) to (96,52).
       Dim d As Integer = 6
@@ -340,12 +340,12 @@ Public Class GH_ParamViewerForm
       Dim y0 As Integer = prjTarget.Top - 4
       Dim y1 As Integer = prjTarget.Bottom + 4
 
-      ghCanvas.Graphics.DrawLines(noodle, {New Point(x0 + d, y0), New Point(x0, y0), New Point(x0, y0 + d)})
-      ghCanvas.Graphics.DrawLines(noodle, {New Point(x1 - d, y0), New Point(x1, y0), New Point(x1, y0 + d)})
-      ghCanvas.Graphics.DrawLines(noodle, {New Point(x0 + d, y1), New Point(x0, y1), New Point(x0, y1 - d)})
-      ghCanvas.Graphics.DrawLines(noodle, {New Point(x1 - d, y1), New Point(x1, y1), New Point(x1, y1 - d)})
+      ghCanvas.Graphics.DrawLines(bracketPen, {New Point(x0 + d, y0), New Point(x0, y0), New Point(x0, y0 + d)})
+      ghCanvas.Graphics.DrawLines(bracketPen, {New Point(x1 - d, y0), New Point(x1, y0), New Point(x1, y0 + d)})
+      ghCanvas.Graphics.DrawLines(bracketPen, {New Point(x0 + d, y1), New Point(x0, y1), New Point(x0, y1 - d)})
+      ghCanvas.Graphics.DrawLines(bracketPen, {New Point(x1 - d, y1), New Point(x1, y1), New Point(x1, y1 - d)})
 
-      noodle.Dispose()
+      bracketPen.Dispose()
     End If
 
     ghCanvas.Graphics.Transform = reset

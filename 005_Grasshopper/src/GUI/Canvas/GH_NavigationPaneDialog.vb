@@ -78,14 +78,14 @@ Namespace Grasshopper.GUI.Canvas
     ''' scaled by UiAdjust.
     ''' </summary>
     Private Function DragRegion() As Rectangle
-      Dim shim As Integer = Global_Proc.UiAdjust(20)
-      Dim rec As New Rectangle(Global_Proc.UiAdjust(4), Global_Proc.UiAdjust(4), shim, shim)
+      Dim iconSize As Integer = Global_Proc.UiAdjust(20)
+      Dim rec As New Rectangle(Global_Proc.UiAdjust(4), Global_Proc.UiAdjust(4), iconSize, iconSize)
       rec.Inflate(Global_Proc.UiAdjust(2), Global_Proc.UiAdjust(2))
       Return rec
     End Function
     Private Function CloseRegion() As Rectangle
-      Dim shim As Integer = Global_Proc.UiAdjust(20)
-      Dim rec As New Rectangle(Me.Width - (shim + Global_Proc.UiAdjust(4)), Global_Proc.UiAdjust(4), shim, shim)
+      Dim iconSize As Integer = Global_Proc.UiAdjust(20)
+      Dim rec As New Rectangle(Me.Width - (iconSize + Global_Proc.UiAdjust(4)), Global_Proc.UiAdjust(4), iconSize, iconSize)
       rec.Inflate(Global_Proc.UiAdjust(2), Global_Proc.UiAdjust(2))
       Return rec
     End Function

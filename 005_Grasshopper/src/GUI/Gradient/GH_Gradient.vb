@@ -1165,16 +1165,16 @@ Public Class GH_Gradient
     ' drawn only above 0.5, and their alpha is derived from that scale.
     If (g.Transform.Elements(0) > 0.5F) Then
       Dim final_alpha = GH_GraphicsUtil.BlendInteger(0.5, 1.0, 0, 100, g.Transform.Elements(0))
-      Dim final_bravo = GH_GraphicsUtil.BlendInteger(0.5, 1.0, 0, 120, g.Transform.Elements(0))
+      Dim light_alpha = GH_GraphicsUtil.BlendInteger(0.5, 1.0, 0, 120, g.Transform.Elements(0))
 
       Dim dark As New Pen(Color.FromArgb(final_alpha, Color.Black), 1.0F)
-      Dim WHITE_COLOUR As New Pen(Color.FromArgb(final_bravo, Color.White), 1.0F)
+      Dim light As New Pen(Color.FromArgb(light_alpha, Color.White), 1.0F)
 
       g.DrawLine(dark, dest.Left + 1.0F, yc - 1, dest.Right - 1.0F, yc - 1)
-      g.DrawLine(WHITE_COLOUR, dest.Left + 1.0F, yc + 1, dest.Right - 1.0F, yc + 1)
+      g.DrawLine(light, dest.Left + 1.0F, yc + 1, dest.Right - 1.0F, yc + 1)
 
       dark.Dispose()
-      WHITE_COLOUR.Dispose()
+      light.Dispose()
     End If
 
     Dim shadow As New Pen(Color.FromArgb(25, Color.Black), 1.0F)
