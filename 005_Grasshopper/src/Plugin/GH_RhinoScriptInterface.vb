@@ -680,10 +680,10 @@ Namespace Grasshopper.Plugin
     Private Shared Function DocumentContextuals(ByVal doc As GH_Document) As List(Of IGH_ContextualParameter)
       doc.EnabledObjects()
       Dim list As List(Of IGH_ContextualParameter) = New List(Of IGH_ContextualParameter)
-      Dim currentList As IGH_ContextualParameter = Nothing
+      Dim contextual As IGH_ContextualParameter = Nothing
       For Each obj As IGH_DocumentObject In doc.EnabledObjects()
-        currentList = TryCast(obj, IGH_ContextualParameter)
-        If currentList IsNot Nothing Then list.Add(currentList)
+        contextual = TryCast(obj, IGH_ContextualParameter)
+        If contextual IsNot Nothing Then list.Add(contextual)
       Next
       ' Contextuals are solved and cleaned up in ascending pivot Y on the canvas, not in document
       ' order. Moving a contextual on the canvas therefore changes when it runs.

@@ -975,7 +975,7 @@ Partial Public Class GH_ColourPicker
     Private Sub DrawSpaceForeGround(e As PaintEventArgs)
         Dim pathPen As New Pen(Color.Black, 1)
         Dim guidePen As New Pen(Color.FromArgb(100, Color.Black), 1)
-        Dim basePath As New Pen(Color.FromArgb(100, Color.Black), 1) With {.DashPattern = New Single() {2, 2}}
+        Dim basePen As New Pen(Color.FromArgb(100, Color.Black), 1) With {.DashPattern = New Single() {2, 2}}
 
         '  Solid DrawSpace Boding Box around colour field
         e.Graphics.SmoothingMode = SmoothingMode.None
@@ -1006,7 +1006,7 @@ Partial Public Class GH_ColourPicker
 
         pathPen.Dispose()
         guidePen.Dispose()
-        basePath.Dispose()
+        basePen.Dispose()
     End Sub
     ''' <summary>
     ''' All drawing is done in OnPaintBackground. Leaving this empty keeps the base class from

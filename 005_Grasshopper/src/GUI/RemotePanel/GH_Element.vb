@@ -179,9 +179,9 @@ Namespace Grasshopper.GUI.RemotePanel
         Protected Sub RenderDefaultEditModeOverlay(ByVal G As Graphics)
             ' An alpha of 100 out of 255 washes the element toward white while the element still
             ' shows through.
-            Dim _rubberPass As New SolidBrush(Color.FromArgb(100, Color.White))
-            G.FillRectangle(_rubberPass, ClientArea)
-            _rubberPass.Dispose()
+            Dim _rubberBrush As New SolidBrush(Color.FromArgb(100, Color.White))
+            G.FillRectangle(_rubberBrush, ClientArea)
+            _rubberBrush.Dispose()
 
             Dim _rubberPen As New Pen(Color.Black)
             ' This gives a two-on, two-off dashed outline drawn over the same client area as the

@@ -329,12 +329,12 @@ Public NotInheritable Class ObjectRender : Inherits ModelValue
       ' Goes through the widening operator, so equal attributes come back as the shared constants.
       Return CType(source, Attributes)
     Else
-      Dim color As ModelRenderMaterial = ModelRenderMaterial.Cast(source)
-      If color IsNot Nothing Then
-        Dim rgba As Rhino.Display.ColorRGBA? = color.DisplayColor
+      Dim renderMaterial As ModelRenderMaterial = ModelRenderMaterial.Cast(source)
+      If renderMaterial IsNot Nothing Then
+        Dim rgba As Rhino.Display.ColorRGBA? = renderMaterial.DisplayColor
         ' Meshing parameters and texture mappings stay Nothing here, meaning unspecified.
         Return New Attributes() With {
-          .Material = CType(color, ObjectRenderMaterial.Value),
+          .Material = CType(renderMaterial, ObjectRenderMaterial.Value),
           .CastsShadows = If(rgba?.A > 0.5, True, False),
           .ReceivesShadows = If(rgba?.A > 0.5, True, False)
         }
