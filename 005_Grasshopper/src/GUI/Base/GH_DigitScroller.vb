@@ -232,7 +232,7 @@ Namespace Grasshopper.GUI.Base
         Dim str As String = String.Empty
         For i As Integer = 0 To Me.DigitCount - 1
           If i = Me.Radix Then str &= "."
-          str &= CInt(9)
+          str &= 9
         Next i
 
         Return System.Math.Min(Decimal.Parse(str), m_max)
@@ -243,7 +243,7 @@ Namespace Grasshopper.GUI.Base
         Dim str As String = "-"
         For i As Integer = 0 To Me.DigitCount - 1
           If i = Me.Radix Then str &= "."
-          str &= CInt(9)
+          str &= 9
         Next i
 
         Return System.Math.Max(Decimal.Parse(str), m_min)
