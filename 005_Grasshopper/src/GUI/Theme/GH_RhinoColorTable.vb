@@ -20,7 +20,7 @@ Namespace Grasshopper.GUI.Theme
     ''' Decides dark mode from contrast, not from a setting: light text on a darker background means
     ''' dark. Equal brightness counts as light.
     ''' </summary>
-    Private Shared ReadOnly Property IsDrakMode As Boolean
+    Private Shared ReadOnly Property IsDarkMode As Boolean
       Get
         Dim background = Rhino.UI.ThemeSettings.Frame.Tab.Default.Background.ToSD()
         Dim foreground = Rhino.UI.ThemeSettings.Frame.Tab.Default.Text.ToSD()
@@ -243,7 +243,7 @@ Namespace Grasshopper.GUI.Theme
         ' Scale 1.2 lifts the margin in dark mode and 0.95 dims it in light mode, so it stands
         ' apart from the drop-down background either way. It reads ToolStripDropDownBackground, so
         ' changing that moves the margin too.
-        Return ScaleColor(ToolStripDropDownBackground, If(IsDrakMode, 1.2, 0.95))
+        Return ScaleColor(ToolStripDropDownBackground, If(IsDarkMode, 1.2, 0.95))
       End Get
     End Property
 
@@ -344,7 +344,7 @@ Namespace Grasshopper.GUI.Theme
     Public Overrides ReadOnly Property ToolStripGradientBegin As Color
       Get
         ' The toolbar is offset +20 from the content background in both light and dark mode;
-        ' unlike the image margin it does not check IsDrakMode.
+        ' unlike the image margin it does not check IsDarkMode.
         Return OffsetColor(Rhino.UI.ThemeSettings.Content.Background.ToSD(), 20)
       End Get
     End Property
