@@ -376,9 +376,7 @@ Namespace Grasshopper.GUI
           p0 = ToPt(crv.ClosestPoint(Y1, False))
           p1 = ToPt(Y1)
         End If
-        Dim l As New LinearGradientBrush(p0, p1, Color.FromArgb(0, 0, 0, 0), Color.FromArgb(150, 0, 0, 0)) With {.WrapMode = WrapMode.TileFlipXY}
-
-        Return l
+        Return New LinearGradientBrush(p0, p1, Color.FromArgb(0, 0, 0, 0), Color.FromArgb(150, 0, 0, 0)) With {.WrapMode = WrapMode.TileFlipXY}
 
       End Get
     End Property

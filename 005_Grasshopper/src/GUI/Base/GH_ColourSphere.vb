@@ -642,8 +642,7 @@ Namespace Grasshopper.GUI.Base
       Dim cx As Double = area.X + 0.5 * area.Width
       Dim cy As Double = area.Y + 0.5 * area.Height
 
-      Dim p As New PointF(CSng(cx + pt.X), CSng(cy + pt.Y))
-      Return p
+      Return New PointF(CSng(cx + pt.X), CSng(cy + pt.Y))
     End Function
 
     ''' <summary>
@@ -654,8 +653,7 @@ Namespace Grasshopper.GUI.Base
       Dim cx As Double = area.X + 0.5 * area.Width
       Dim cy As Double = area.Y + 0.5 * area.Height
 
-      Dim p As New Point3d(pt.X - cx, pt.Y - cy, 0.0)
-      Return p
+      Return New Point3d(pt.X - cx, pt.Y - cy, 0.0)
     End Function
 
     ''' <summary>

@@ -553,8 +553,7 @@ Namespace Grasshopper.GUI.Canvas
       Dim tc As PointF = New PointF(target.X - r, target.Y)
 
       ' The curve is built from the target end, so P0 is the target and P3 is the source.
-      Dim bezier As New GH_Util.BezierF(target, tc, sc, source)
-      Return bezier
+      Return New GH_Util.BezierF(target, tc, sc, source)
     End Function
     Public Shared Function ConnectionPath(pointA As PointF, pointB As PointF, directionA As GH_WireDirection, directionB As GH_WireDirection) As GraphicsPath
       Dim bezier As GH_Util.BezierF

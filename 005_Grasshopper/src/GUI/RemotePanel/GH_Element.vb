@@ -117,8 +117,7 @@ Namespace Grasshopper.GUI.RemotePanel
                 ' The margin is subtracted from the area. Example: Area (10,20,100,50) with margin
                 ' Left 4, Right 6, Top 2, Bottom 3 gives (14,22,90,45). Nothing is clamped, so
                 ' margins wider than the area produce negative sizes.
-                Dim Box As New Rectangle(m_area.X + m_margin.Left, m_area.Y + m_margin.Top, m_area.Width - m_margin.Horizontal, m_area.Height - m_margin.Vertical)
-                Return Box
+                Return New Rectangle(m_area.X + m_margin.Left, m_area.Y + m_margin.Top, m_area.Width - m_margin.Horizontal, m_area.Height - m_margin.Vertical)
             End Get
         End Property
 
