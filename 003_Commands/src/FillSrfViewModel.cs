@@ -241,7 +241,7 @@ internal class FillSrfViewModel : CommandViewModel, IDisposable
     }
   }
 
-  [RhinoNumber(1, MinValue = 2.3283064365386963e-10, NameProperty = "TolName", PromptProperty = "TolPrompt")]
+  [RhinoNumber(1, MinValue = RhinoMath.ZeroTolerance, NameProperty = "TolName", PromptProperty = "TolPrompt")]
   public double Tol
   {
     get => _tol;

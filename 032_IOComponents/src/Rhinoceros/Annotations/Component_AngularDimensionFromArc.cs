@@ -128,7 +128,7 @@ namespace IOComponents.Rhinoceros.Annotations
                         // The threshold is 2^-32: smaller radius changes count as no offset, so
                         // offset and base arc points are not treated as separate when they
                         // coincide.
-                        if (Math.Abs(a2.Radius - arc.Value.Radius) > 2.3283064365386963E-10)
+                        if (Math.Abs(a2.Radius - arc.Value.Radius) > Rhino.RhinoMath.ZeroTolerance)
                         {
                             // Definition points come from the guide arc and the dimension line
                             // from the offset arc, e.g. radius 5 with offset 2 puts the line at

@@ -181,7 +181,7 @@ namespace IOComponents.Rhinoceros.Annotations
                     var v0 = lineA.Value.To - pln.Origin;
                     // The tolerance 2.3283064365386963E-10 is 2^-32; it is used both for the
                     // perpendicular vector and below to treat the normal's Z as zero.
-                    var v1 = GH_AnnotationBase.PerpVector(v0, 2.3283064365386963E-10);
+                    var v1 = GH_AnnotationBase.PerpVector(v0, Rhino.RhinoMath.ZeroTolerance);
                     var v2 = Vector3d.CrossProduct(v0, v1);
 
                     dx.Unitize();
@@ -191,7 +191,7 @@ namespace IOComponents.Rhinoceros.Annotations
                         // A normal with almost no Z means the angle lies in a vertical plane;
                         // there the Y axis is built from the normal crossed with world X, and its
                         // sign follows v1 so the plane faces a consistent way.
-                        if (Math.Abs(dx.Z) < 2.3283064365386963E-10)
+                        if (Math.Abs(dx.Z) < Rhino.RhinoMath.ZeroTolerance)
                         {
                             v1.Unitize();
 

@@ -236,7 +236,7 @@ namespace IOComponents.Rhinoceros.Annotations
                         v = baseLine.Direction;
                         // A base line of near-zero length has no usable direction. The method
                         // returns here and no outputs are set for this iteration.
-                        if (v.Length < 2.3283064365386963E-10)
+                        if (v.Length < Rhino.RhinoMath.ZeroTolerance)
                         {
                             return;
                         }
@@ -253,7 +253,7 @@ namespace IOComponents.Rhinoceros.Annotations
                     }, out var plane) != PlaneFitResult.Failure)
                     {
                         v = baseLine.Direction;
-                        if (v.Length < 2.3283064365386963E-10)
+                        if (v.Length < Rhino.RhinoMath.ZeroTolerance)
                         {
                             return;
                         }
