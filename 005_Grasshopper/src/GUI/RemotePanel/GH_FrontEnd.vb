@@ -746,19 +746,19 @@ Namespace Grasshopper.GUI.RemotePanel
 
       'Render the Node into a bitmap.
       Dim bmp As New Bitmap(m_drag_node.Width, m_drag_node.Height, Imaging.PixelFormat.Format32bppArgb)
-      Dim gHj As Graphics = Graphics.FromImage(bmp)
-      gHj.Clear(Color.Transparent)
-      Dim xform As Drawing2D.Matrix = gHj.Transform
+      Dim g As Graphics = Graphics.FromImage(bmp)
+      g.Clear(Color.Transparent)
+      Dim xform As Drawing2D.Matrix = g.Transform
       ' Shifting by the node's negative position draws the node at the bitmap origin.
       xform.Translate(-1 * m_drag_node.X, -1 * m_drag_node.Y)
-      gHj.Transform = xform
-      gHj.TextRenderingHint = GH_TextRenderingConstants.GH_CrispText
-      gHj.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
-      gHj.FillRectangle(Brushes.White, m_drag_node.ClientArea)
-      m_drag_node.Render(gHj)
+      g.Transform = xform
+      g.TextRenderingHint = GH_TextRenderingConstants.GH_CrispText
+      g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
+      g.FillRectangle(Brushes.White, m_drag_node.ClientArea)
+      m_drag_node.Render(g)
       ' The border below is drawn in bitmap coordinates, inset by the node margins.
-      gHj.ResetTransform()
-      gHj.DrawRectangle(Pens.Black, New Rectangle(m_drag_node.Margin.Left, m_drag_node.Margin.Top, m_drag_node.Width - m_drag_node.Margin.Horizontal, m_drag_node.Height - m_drag_node.Margin.Vertical))
+      g.ResetTransform()
+      g.DrawRectangle(Pens.Black, New Rectangle(m_drag_node.Margin.Left, m_drag_node.Margin.Top, m_drag_node.Width - m_drag_node.Margin.Horizontal, m_drag_node.Height - m_drag_node.Margin.Vertical))
       ' Matches the 5 px padding added below, so the preview stays aligned under the cursor.
       m_drag_node_offset.Width = m_drag_node_offset.Width + 5
       m_drag_node_offset.Height = m_drag_node_offset.Height + 5
@@ -769,7 +769,7 @@ Namespace Grasshopper.GUI.RemotePanel
       memory.Filter_Multiply(Kernel.GH_BitmapChannel.A, 0.8)
       memory.Release(True)
 
-      gHj.Dispose()
+      g.Dispose()
       bmp.Dispose()
       ' The caller owns the padded bitmap; the unpadded one is disposed here.
       Return padded
