@@ -1,4 +1,5 @@
-Imports Grasshopper.Kernel
+Imports System.Reflection
+Imports System.Runtime.InteropServices
 
 Imports Grasshopper.Kernel.Types
 Imports Grasshopper.Rhinoceros.Params
@@ -6,163 +7,194 @@ Imports Grasshopper.Rhinoceros.Params
 Imports GH_IO
 Imports GH_IO.Serialization
 
-Imports Rhino.DocObjects
-Imports System.Reflection
-Imports System.Runtime.InteropServices
-
 Namespace Grasshopper.Rhinoceros
   ''' <summary>
-  ''' Represents a rhinoceros model value.
+  ''' Serves as a base template for all Grasshopper Rhino model values.
   ''' </summary>
-  ''' You may use the WriteValue() and ReadValue() shared functions for serialization.
-  ''' <see cref="WriteValue(Of T)(GH_IO.Serialization.GH_IWriter, ByRef T)"/>
-  ''' <see cref="ReadValue(Of T)(GH_IO.Serialization.GH_IReader, ByRef T)"/>
-  <TypeName("Model Value")>
-  <TypeDescription("A Rhino model value")>
+  <TypeName("Model Value"), TypeDescription("A Rhino model value")>
   Partial Public MustInherit Class ModelValue
-    Implements IGH_ModelData
-    Implements ICloneable
-
-
-    Friend Sub New()
-    End Sub
-
+    Implements IGH_ModelData, ICloneable
+#Region "Personal Serialization Protocol"
     ''' <summary>
-    ''' MemberwiseClone is shallow, so a subclass holding mutable reference fields must override
-    ''' this, or the copies will share those fields.
+    ''' Formats a model value for the proxy display using only its display name.
     ''' </summary>
-    Protected Overridable Function Clone() As Object
-      Return MemberwiseClone()
-    End Function
-    Private Function IGH_ModelData_Clone() As Object Implements ICloneable.Clone
-      Return Clone()
-    End Function
-    ''' <summary>
-    ''' Whitespace-only display names are left out, so the tooltip is either the bare type name or,
-    ''' say, "Model Value : Wall".
-    ''' </summary>
-    Public Overridable Function TooltipString() As String Implements IGH_Goo.ToString
-      Dim result = TypeName
+    Private Class Proxy
+      Inherits GH_GooProxy(Of ModelValue)
 
-      If (Not String.IsNullOrWhiteSpace(DisplayName)) Then
-        result &= $" : {DisplayName}"
-      End If
-
-      Return result
-    End Function
-
-    ''' <summary>
-    ''' Any Clone override must return a ModelValue, or this cast throws InvalidCastException.
-    ''' </summary>
-    Private Function Duplicate() As IGH_Goo Implements IGH_Goo.Duplicate
-      Return DirectCast(Clone(), ModelValue)
-    End Function
-
-    Private Function EmitProxy() As IGH_GooProxy Implements IGH_Goo.EmitProxy
-      Return Nothing
-    End Function
-
-    ''' <summary>
-    ''' Null never equals this and the same instance always does. Data that is not a ModelValue
-    ''' reaches Equals as Nothing.
-    ''' </summary>
-    Private Function IEquatable_Equals(other As IGH_ModelData) As Boolean Implements IEquatable(Of IGH_ModelData).Equals
-      Dim model = TryCast(other, ModelValue)
-
-      If other Is Nothing Then
-        Return False
-      End If
-
-      If ReferenceEquals(Me, other)
-        Return True
-      End If
-
-      Return Equals(model)
-    End Function
-
-    ''' <summary>
-    ''' Display names compare ordinally, so case matters and culture is ignored. When the other
-    ''' value cannot be cast, this instance sorts after it.
-    ''' </summary>
-    Private Function CompareTo(other As IGH_ModelData) As Integer Implements IComparable(Of IGH_ModelData).CompareTo
-      Dim model = TryCast(other, ModelData)
-
-      If model Is Nothing Then
-        Return 1
-      End If
-
-      Return String.Compare(DisplayName, model.DisplayName, StringComparison.Ordinal)
-    End Function
-
-    Public Overridable ReadOnly Property TypeName As String Implements IGH_ModelData.TypeName
-      Get
-        ' The name is read from the runtime type's TypeName attribute, so each concrete subclass
-        ' relies on that attribute being found.
-        Return Me.GetType().GetCustomAttribute(Of TypeNameAttribute)().TypeName
-      End Get
-    End Property
-
-    Protected ReadOnly Property TypeDescription As String
-      Get
-        Return Me.GetType().GetCustomAttribute(Of TypeDescriptionAttribute)().TypeDescription
-      End Get
-    End Property
-
-    Public Overridable ReadOnly Property IsValid As Boolean Implements IGH_Goo.IsValid
-      Get
-        Return True
-      End Get
-    End Property
-
-    Protected Overridable ReadOnly Property IsValidWhyNot() As String
-      Get
-        Return Nothing
-      End Get
-    End Property
-
-    ''' <summary>
-    ''' The default converts nothing and leaves target at its default value.
-    ''' </summary>
-    Public Overridable Function CastTo(Of T)(<Out> ByRef target As T) As Boolean Implements IGH_Goo.CastTo
-      Return False
-    End Function
-
-    <Obsolete("Please use Cast method.")>
-    Private Function CastFrom(source As Object) As Boolean Implements IGH_Goo.CastFrom
-      Return False
-    End Function
-
-    ''' <summary>
-    ''' The structure is passed by reference so that it is not copied before writing.
-    ''' </summary>
-    Protected Friend Shared Function WriteValue(Of T As {Structure, GH_ISerializable})(ByVal writer As GH_IWriter, <[In]> ByRef serializable As T) As Boolean
-      Return serializable.Write(writer)
-    End Function
-    ''' <summary>
-    ''' ByRef lets Read fill in the caller's structure; a by-value copy would lose everything read.
-    ''' </summary>
-    Protected Friend Shared Function ReadValue(Of T As {Structure, GH_ISerializable})(ByVal reader As GH_IReader, <Out> ByRef serializable As T) As Boolean
-      Return serializable.Read(reader)
-    End Function
-
-    ''' <summary>
-    ''' Unlike TooltipString, this returns only DisplayName, which may be Nothing.
-    ''' </summary>
-    Public Overrides Function ToString() As String
-      Return DisplayName
-    End Function
-
-    Private Class Proxy : Inherits GH_GooProxy(Of ModelValue)
-
-      Public Sub New(owner As ModelValue)
+      Public Sub New(ByVal owner As ModelValue)
         MyBase.New(owner)
       End Sub
 
       Public Overrides Function FormatInstance() As String
         Return Owner.DisplayName
       End Function
-
     End Class
 
+#End Region
+
+    ''' <summary>
+    ''' Friend keeps construction and subclassing inside this assembly.
+    ''' </summary>
+    Friend Sub New()
+    End Sub
+
+#Region "ICloneable Members"
+
+    ''' <summary>
+    ''' MemberwiseClone is shallow, so reference-typed fields are shared between the original and
+    ''' the copy. Subclasses with mutable reference state should override this.
+    ''' </summary>
+    Protected Overridable Function Clone() As Object
+      Return MyBase.MemberwiseClone()
+    End Function
+    Private Function ICloneable_Clone() As Object Implements System.ICloneable.Clone
+      Return Clone()
+    End Function
+
+#End Region
+
+#Region "IGH_Goo Members"
+    ''' <summary>
+    ''' Type name "Model Value" with display name "Layer 1" gives "Model Value : Layer 1". A blank
+    ''' display name leaves just the type name.
+    ''' </summary>
+    Public Overridable Function TooltipString() As String
+      Dim str As String = TypeName
+      If Not String.IsNullOrWhiteSpace(DisplayName) Then
+        str += String.Format(" : {0}", DisplayName)
+      End If
+      Return str
+    End Function
+    ''' <summary>
+    ''' The goo string carries the type name, while Object.ToString below returns only the display
+    ''' name.
+    ''' </summary>
+    Private Function IGH_Goo_ToString() As String Implements Kernel.Types.IGH_Goo.ToString
+      Return TooltipString()
+    End Function
+    Public Overrides Function ToString() As String
+      Return DisplayName
+    End Function
+
+    ''' <summary>
+    ''' Duplicate goes through the overridable Clone, so subclass overrides also shape duplicates.
+    ''' </summary>
+    Private Function IGH_Goo_Duplicate() As IGH_Goo Implements Kernel.Types.IGH_Goo.Duplicate
+      Return DirectCast(Clone(), ModelValue)
+    End Function
+    Private Function IGH_Goo_EmitProxy() As IGH_GooProxy Implements Kernel.Types.IGH_Goo.EmitProxy
+      Return Nothing
+    End Function
+
+    Private Function IEquatable_Equals(ByVal other As Grasshopper.Rhinoceros.Params.IGH_ModelData) As Boolean Implements IEquatable(Of IGH_ModelData).Equals
+      Dim t As ModelValue = TryCast(other, ModelValue)
+      If other Is Nothing Then
+        Return False
+      End If
+      If ReferenceEquals(Me, other) Then
+        Return True
+      End If
+      Return Me.Equals(t)
+    End Function
+    ''' <summary>
+    ''' Anything that is not ModelData, including Nothing, sorts before this value. Names compare
+    ''' ordinally, so case matters and culture is ignored.
+    ''' </summary>
+    Private Function IComparable_CompareTo(ByVal other As Grasshopper.Rhinoceros.Params.IGH_ModelData) As Integer Implements IComparable(Of IGH_ModelData).CompareTo
+      Dim md As ModelData = TryCast(other, ModelData)
+      If md Is Nothing Then
+        Return 1
+      End If
+      Return String.Compare(DisplayName, md.DisplayName, StringComparison.Ordinal)
+    End Function
+
+    ''' <summary>
+    ''' Gives access to the type attribute applied to this class.
+    ''' </summary>
+    Public Overridable ReadOnly Property TypeName As String Implements Kernel.Types.IGH_Goo.TypeName
+      Get
+        ' Needs a TypeNameAttribute on the runtime type or one it inherits. If none is found, this
+        ' member access throws.
+        Return Me.GetType().GetCustomAttribute(Of TypeNameAttribute)().TypeName
+      End Get
+    End Property
+    ''' <summary>
+    ''' Gives access to the type attribute applied to this class.
+    ''' </summary>
+    Protected ReadOnly Property TypeDescription As String Implements Kernel.Types.IGH_Goo.TypeDescription
+      Get
+        ' Same rule as TypeName, for TypeDescriptionAttribute.
+        Return Me.GetType().GetCustomAttribute(Of TypeDescriptionAttribute)().TypeDescription
+      End Get
+    End Property
+    ''' <summary>
+    ''' Gets a value indicating whether or not this Goo contains valid data.
+    ''' </summary>
+    Public Overridable ReadOnly Property IsValid As Boolean Implements Kernel.Types.IGH_Goo.IsValid
+      Get
+        Return True
+      End Get
+    End Property
+    ''' <summary>
+    ''' Returns a string explaining why a Goo instance might be invalid.
+    ''' The general rule is null for IsValid = true and non-null for IsValid = false.
+    ''' </summary>
+    Protected Overridable ReadOnly Property IsValidWhyNot As String Implements Kernel.Types.IGH_Goo.IsValidWhyNot
+      Get
+        ' Nothing here matches IsValid always being True, so overrides should change both
+        ' together.
+        Return Nothing
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' The name shown for this value.
+    ''' </summary>
+    Public MustOverride ReadOnly Property DisplayName As String Implements IGH_ModelData.DisplayName
+    ''' <summary>
+    ''' The value handed to scripts.
+    ''' </summary>
+    Protected Friend Overridable Function ScriptVariable() As Object Implements Kernel.Types.IGH_Goo.ScriptVariable
+      Return Me
+    End Function
+    Protected Friend MustOverride Function Write(writer As GH_IWriter) As Boolean Implements GH_ISerializable.Write
+    Protected Friend MustOverride Function Read(reader As GH_IReader) As Boolean Implements GH_ISerializable.Read
+
+#End Region
+
+#Region "IGH_ModelData Members"
+    ''' <summary>
+    ''' The base value converts to no type, and target is left as the caller passed it.
+    ''' </summary>
+    Public Overridable Function CastTo(Of T)(<Out> ByRef target As T) As Boolean Implements IGH_ModelData.CastTo
+      Return False
+    End Function
+#End Region
+
+    ''' <summary>
+    ''' No-one should call this function. Meaning: Don't Call This Function.
+    ''' </summary>
+    <Obsolete("Please use Cast method.")>
+    Private Function CastFrom(ByVal source As Object) As Boolean Implements Kernel.Types.IGH_Goo.CastFrom
+      Return False
+    End Function
+
+#Region "Protected Serialization Helpers"
+    ''' <summary>
+    ''' ByRef avoids copying the structure, so Write runs on the caller's variable.
+    ''' </summary>
+    Protected Friend Shared Function WriteValue(Of T As {Structure, GH_ISerializable})(ByVal writer As GH_IWriter, <[In]> ByRef serializable As T) As Boolean
+      Return serializable.Write(writer)
+    End Function
+    ''' <summary>
+    ''' Read fills the caller's structure in place through ByRef.
+    ''' </summary>
+    Protected Friend Shared Function ReadValue(Of T As {Structure, GH_ISerializable})(ByVal reader As GH_IReader, <Out> ByRef serializable As T) As Boolean
+      Return serializable.Read(reader)
+    End Function
+#End Region
+
   End Class
+
+
 End Namespace

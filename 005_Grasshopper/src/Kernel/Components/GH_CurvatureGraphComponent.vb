@@ -1,139 +1,144 @@
-Imports System.Drawing
-
-Imports GH_IO.Serialization
-
 Imports Grasshopper.Kernel
+Imports Rhino.Geometry
+Imports System.Drawing
 Imports Grasshopper.Kernel.Types
 
-Imports Rhino.Geometry
-
-Imports My.Resources
-
 Namespace Grasshopper.Kernel.Components
+Public Class GH_CurvatureGraphComponent
+    Inherits GH_Component
 
-  Public Class GH_CurvatureGraphComponent : Inherits GH_Component
-
+    ''' <summary>
+    ''' Holds one solved curve with the density and scale it is drawn with; one instance is added
+    ''' per valid input item.
+    ''' </summary>
     Friend Class GH_CurvatureGraph
+        Friend m_curve As Curve
+        Friend m_density As Integer
+        Friend m_scale As Integer
 
-      Friend m_curve As Curve
-      Friend m_density As Integer
-      Friend m_scale As Integer
-
-      Friend Sub New(ByVal curve As Curve, ByVal density As Integer, ByVal scale As Integer)
-
-        ' Duplicated so the stored graph does not share the input curve instance.
-        Me.m_curve = curve.DuplicateCurve()
-
-        Me.m_density = density
-        Me.m_scale = scale
-
-      End Sub
-
+        Friend Sub New(ByVal curve As Curve, ByVal density As Integer, ByVal scale As Integer)
+            ' A copy is stored, so later changes to the incoming curve do not alter a graph that
+            ' is already drawn.
+            m_curve = curve.DuplicateCurve()
+            m_density = density
+            m_scale = scale
+        End Sub
     End Class
 
     ''' <summary>
-    ''' Graphs accumulate across SolveInstance calls and are emptied only in ClearData, so each
-    ''' solution holds one graph per accepted curve.
+    ''' Graphs pile up across all iterations of a solution and are only emptied in ClearData.
     ''' </summary>
-    Friend m_graphs As New List(Of GH_CurvatureGraph)
+    Private m_graphs As List(Of GH_CurvatureGraph)
 
+#Region "Component Interface"
+    ''' <summary>
+    ''' Gets the unique ID for this component. Do not change this ID after release.
+    ''' </summary>
+    Public Overrides ReadOnly Property ComponentGuid As Guid
+        Get
+            Return New Guid("{7376FE41-74EC-497e-B367-1FFE5072608B}")
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Creates a new instance of GH_CurvatureGraphComponent
+    ''' </summary>
     Public Sub New()
-      MyBase.New("Curvature Graph", "CrvGraph", "Draws Rhino Curvature Graphs.", "Curve", "Analysis")
+        MyBase.New("Curvature Graph", "CrvGraph", "Draws Rhino Curvature Graphs.", "Curve", "Analysis")
+        m_graphs = New List(Of GH_CurvatureGraph)
     End Sub
 
-    Protected Overrides Sub RegisterInputParams(ByVal pManager As GH_InputParamManager)
-      pManager.AddCurveParameter("Curve", "C", "Curve for Curvature graph display", GH_ParamAccess.item)
-      pManager.AddIntegerParameter("Density", "D", "Sampling density of the Graph", GH_ParamAccess.item, 5)
-      pManager.AddIntegerParameter("Scale", "S", "Scale of graph", GH_ParamAccess.item, 105)
-      pManager.HideParameter(0)
+    ''' <summary>
+    ''' Registers all the input parameters.
+    ''' </summary>
+    ''' <param name="pManager">Parameter Manager</param>
+    Protected Overrides Sub RegisterInputParams(pManager As GH_Component.GH_InputParamManager)
+        pManager.AddCurveParameter("Curve", "C", "Curve for Curvature graph display", GH_ParamAccess.item)
+        pManager.AddIntegerParameter("Density", "D", "Sampling density of the Graph", GH_ParamAccess.item, 5)
+        pManager.AddIntegerParameter("Scale", "S", "Scale of graph", GH_ParamAccess.item, 105)
+        ' Hides the curve parameter's own preview, so only the graph is shown.
+        pManager.HideParameter(0)
     End Sub
 
-    Protected Overrides Sub RegisterOutputParams(ByVal pManager As GH_OutputParamManager)
+    ''' <summary>
+    ''' Registers all the output parameters.
+    ''' </summary>
+    ''' <param name="pManager">Parameter Manager</param>
+    Protected Overrides Sub RegisterOutputParams(pManager As GH_Component.GH_OutputParamManager)
     End Sub
 
+    ''' <summary>Remove all graphs from this analysis component.</summary>
     Public Overrides Sub ClearData()
-
-      MyBase.ClearData()
-      ' Without this, graphs from earlier solutions would keep drawing alongside the new ones.
-      m_graphs.Clear()
-
+        MyBase.ClearData()
+        ' Without this, graphs from earlier solutions would keep drawing next to the new ones.
+        m_graphs.Clear()
     End Sub
 
-    Protected Overrides Sub SolveInstance(ByVal DA As IGH_DataAccess)
+    ''' <summary>
+    ''' This is the method that actually does the work.
+    ''' </summary>
+    ''' <param name="DA">The DA object is used to retrieve from inputs and store in outputs.</param>
+    Protected Overrides Sub SolveInstance(DA As IGH_DataAccess)
+        Dim graph As GH_Curve = Nothing
+        Dim density = 0, scale = 0
 
-      Dim curve As GH_Curve = Nothing
-      Dim density As Integer = Nothing
-      Dim scale As Integer = Nothing
+        ' A missing input skips this item entirely, with no graph and no message.
+        If Not DA.GetData(0, graph) Then Return
+        If Not DA.GetData(1, density) Then Return
+        If Not DA.GetData(2, scale) Then Return
 
-      ' If any input fails to resolve, nothing is added for this iteration.
-      If (DA.GetData(0, curve) AndAlso DA.GetData(1, density) AndAlso DA.GetData(2, scale)) Then
-        ' Invalid curves are skipped without a runtime message.
-        If (Not curve.IsValid) Then Return
-
-        ' Non-positive densities are clamped rather than rejected, e.g. a density of -3 draws with
-        ' 1.
-        If (density <= 0) Then
-          Me.AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "The Density of a curvature graph must be larger than zero.")
-          density = 1
+        ' Invalid curves are dropped silently.
+        If graph.IsValid Then
+            ' Non-positive densities are raised to 1 rather than rejected, so -3 draws at density
+            ' 1.
+            If density <= 0 Then
+                AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "The Density of a curvature graph must be larger than zero.")
+                density = 1
+            End If
+            ' Scales under 20 are raised to 20, so a scale of 5 draws as 20.
+            If scale < 20 Then
+                AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "The Scale of a curvature graph must be larger than or equal to 20.")
+                scale = 20
+            End If
+            m_graphs.Add(New GH_CurvatureGraph(graph.Value, density, scale))
         End If
-
-        ' Scales below 20 are raised with a warning, e.g. 5 draws as 20.
-        If (scale < 20) Then
-          Me.AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "The Scale of a curvature graph must be larger than or equal to 20.")
-          scale = 20
-        End If
-
-        m_graphs.Add(New GH_CurvatureGraph(curve.Value, density, scale))
-      End If
-
     End Sub
+
 
     Protected Friend Overrides Function HtmlHelp_Source() As String
-
-      Dim helper As New GUI.HTML.GH_HtmlFormatter(DirectCast(Me, IGH_InstanceDescription))
-
-      helper.Title = "Curvature Graph"
-      helper.Description = "Renders a standard Rhino Curvature Graph. See the Rhino helpfile for details on settings."
-      helper.ContactURI = "https://support.example/"
-
-      Return helper.HtmlFormat()
-
+        Dim formatter As New Grasshopper.GUI.HTML.GH_HtmlFormatter(Me)
+        formatter.Title = "Curvature Graph"
+        formatter.Description = "Renders a standard Rhino Curvature Graph. See the Rhino helpfile for details on settings."
+        formatter.ContactURI = "https://forum.example/"
+        Return formatter.HtmlFormat()
     End Function
 
-    Public Overrides Sub DrawViewportWires(ByVal args As IGH_PreviewArgs)
+    ''' <summary>
+    ''' This function gets called whenever a wire needs to be highlighted in 
+    ''' the viewport. We take this opportunity to draw all the curvature graphs.
+    ''' </summary>
+    Public Overrides Sub DrawViewportWires(args As IGH_PreviewArgs)
+        If (m_graphs Is Nothing OrElse m_graphs.Count = 0) Then Return
+        Dim wc As Color = args.WireColour
+        If Attributes.Selected Then wc = args.WireColour_Selected
 
-      If (m_graphs Is Nothing OrElse m_graphs.Count = 0) Then Return
-
-      Dim col As Color = args.WireColour
-      ' Selected components draw their graphs in the selection colour.
-      If (Attributes.Selected) Then col = args.WireColour_Selected
-
-      For index = 0 To m_graphs.Count - 1
-        args.Display.DrawCurvatureGraph(m_graphs(index).m_curve, col, m_graphs(index).m_scale, m_graphs(index).m_density, 2)
-      Next
-
+        For i As Integer = 0 To m_graphs.Count - 1
+            ' The call takes scale before density, which is the reverse of the input order.
+            args.Display.DrawCurvatureGraph(m_graphs(i).m_curve, wc, m_graphs(i).m_scale, m_graphs(i).m_density, 2)
+        Next
     End Sub
 
     Public Overrides ReadOnly Property Exposure As GH_Exposure
-      Get
-        Return GH_Exposure.secondary Or GH_Exposure.dropdown
-      End Get
+        Get
+            Return GH_Exposure.secondary Or GH_Exposure.dropdown
+        End Get
     End Property
 
     Protected Overrides ReadOnly Property Icon As Bitmap
-      Get
-        Return Res_ObjectIcons.Obj_CurvatureGraph_24x24
-      End Get
+        Get
+            Return My.Resources.Res_ObjectIcons.Obj_CurvatureGraph_24x24
+        End Get
     End Property
-
-    Public Overrides ReadOnly Property ComponentGuid As Guid
-      Get
-        ' This GUID identifies the component in saved files, so changing it stops existing
-        ' documents from loading it.
-        Return New Guid("{7376FE41-74EC-497e-B367-1FFE5072608B}")
-      End Get
-    End Property
-
-  End Class
-
+#End Region
+End Class
 End Namespace

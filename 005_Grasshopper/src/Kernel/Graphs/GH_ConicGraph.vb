@@ -1,212 +1,213 @@
-Option Explicit On
-Option Infer On
-
+Imports GH_IO.Serialization
 Imports System
+Imports System.ComponentModel
 Imports System.Drawing
-
-Imports Rhino
-Imports Rhino.Geometry
-
+Imports System.Drawing.Drawing2D
 Imports Grasshopper.Kernel
-Imports Grasshopper.Kernel.Attributes
+Imports Rhino.Geometry
+Imports Rhino.Runtime
 
 Namespace Grasshopper.Kernel.Graphs
-  Public Class GH_ConicGraph : Inherits GH_AbstractGraph
+''' <summary>
+''' Maps 0 to 1 through a rational quadratic curve from (0,0) to (1,1), shaped by the single grip at
+''' (Cx, Cy).
+''' </summary>
+Public Class GH_ConicGraph : Inherits GH_AbstractGraph
+    ''' <summary>
+    ''' Cache built on first use by Curve and discarded by DestroyCurve.
+    ''' </summary>
+    Protected m_crv As NurbsCurve
+    Public Property Cx() As Double
+    Public Property Cy() As Double
 
-#Region "Fields and Properties"
-
-    Dim Cx As Double = 0.5
-    Dim Cy As Double = 0.5
-
-#End Region
-
-#Region "Construction"
-
-    Protected Overrides Function CreateDerivedDuplicate() As Kernel.GH_AbstractGraph
-      ' Only the grip coordinates are copied. The duplicate fits its own curve on first use.
-      Return New GH_ConicGraph With {.Cx = Me.Cx, .Cy = Me.Cy}
-    End Function
     Public Sub New()
-      MyBase.New("Conic", "Conic curve evaluator")
+        MyBase.New("Conic", "Conic curve evaluator")
+
+        Me.Cx = 0.5
+        Me.Cy = 0.5
     End Sub
+    Protected Overrides Function CreateDerivedDuplicate() As GH_AbstractGraph
+        ' Only the grip position is copied. The curve is rebuilt lazily from it.
+        Dim ming As New GH_ConicGraph
+
+        ming.Cx = Me.Cx
+        ming.Cy = Me.Cy
+
+        Return ming
+    End Function
 
     Protected Overrides Sub CreateGrips()
-      ClearGrips()
-      AddGrip(New GH_GraphGrip(Me.Cx, Me.Cy))
+        Me.ClearGrips()
+        Me.AddGrip(New GH_GraphGrip(Me.Cx, Me.Cy))
     End Sub
-
-#End Region
-
-#Region "Cache"
 
     Protected Sub DestroyCurve()
-      If (m_crv Is Nothing = False) Then
-        m_crv.Dispose()
-        m_crv = Nothing
-      End If
-    End Sub
-
-#End Region
-
-#Region "Curve"
-    Protected Function Curve() As Rhino.Geometry.NurbsCurve
-      If (m_crv Is Nothing) Then
-        m_crv = Me.FitConic(New Point3d(Me.Cx, Me.Cy, 0))
-      End If
-      Return m_crv
-    End Function
-    Protected Function FitConic(ByVal S As Point3d) As Rhino.Geometry.NurbsCurve
-      Dim conic As NurbsCurve = Nothing
-
-      ' verify start parameter
-      Dim m As Double = S.X
-      Dim n As Double = S.Y
-      If (m <> n) Then
-        If (m > n) Then
-          '    The math below wants 0.0 <= x <= y <= 1.0 and no
-          '    reason to restict the mirrored values of outside
-          '    the domain.
-          m = 1.0 - m
-          n = 1.0 - n
+        If (Me.m_crv IsNot Nothing) Then
+            Me.m_crv.Dispose()
+            Me.m_crv = Nothing
         End If
+    End Sub
+    Protected Function Curve() As NurbsCurve
+        If (Me.m_crv Is Nothing) Then Me.m_crv = Me.FitConic(New Point3d(Me.Cx, Me.Cy, 0))
+        Return Me.m_crv
+    End Function
+    Protected Function FitConic(ByVal S As Point3d) As NurbsCurve
+        Dim suv As NurbsCurve = Nothing
+        Dim g1, g2, g3, g4, g5 As Double
+        Dim r, v As Double
+        Dim w1, w2, w3 As Double
+        Dim xtmp As Transform
+        Dim ps, pt As Point3d
 
-        If (m <= 0.0 OrElse m >= 1.0 OrElse n <= 0.0 OrElse n >= 1.0) Then
-          ' Tangents will approach linear.  Make an accurate line.
-          ' If it is a line, then use a huge weight
-          conic = Me.MakeConic(1.0E+6)
+        r = S.X
+        v = S.Y
+
+        ' Leaving suv as Nothing here falls through to the straight-line fallback below.
+        If (r = v) Then
+            'If r = v the curve would be the 45 degree line, which is the straight control line.
         Else
-          ' calculate parameters
-          Dim e0 As Double = 1.0 - n
-          Dim e1 As Double = n - m
-          Dim d As Double = m
 
-          ' calculate weight
-          Dim c0 As Double = 2.0 * d / e1
-          Dim c1 As Double = e0 - d
-          Dim c2 As Double = -d - Math.Sqrt(e0 * d)
-          Dim c3 As Double = -d + Math.Sqrt(e0 * d)
-          Dim q As Double = 2.0 * d / e1
-
-          ' c1 is zero when the point lies on the line x + y = 1. For (0.25, 0.75) the weight is
-          ' 0.5 / 0.5 = 1.
-          If (c1 = 0.0) Then
-            ' The general solution will fail because control points are degenerate
-            conic = MakeConic(e1 / (2.0 * d))
-          Else
-            ' There are two candidate weights. The first non-negative one is used, and if both are
-            ' negative, conic stays Nothing.
-            Dim w0 As Double = c0 * (c1 / c2) - q
-            Dim w1 As Double = c0 * (c1 / c3) - q
-            If (w0 >= 0.0) Then
-              conic = Me.MakeConic(1.0 / w0)
-            Else
-              If (w1 >= 0.0) Then
-                conic = Me.MakeConic(1.0 / w1)
-              End If
+            ' A point below the diagonal is solved as its reflection through (0.5, 0.5); for
+            ' example, (0.7, 0.2) becomes (0.3, 0.8). The curve is mirrored across the diagonal at
+            ' the end.
+            If r > v Then
+                'If S lies below the diagonal then flip the problem.
+                r = 1 - r
+                v = 1 - v
             End If
-          End If
+            ' The square roots below need r and 1−v to be positive, so points on or outside the
+            ' unit square use the fixed weight instead.
+            If ((r <= 0) OrElse (r >= 1) OrElse (v <= 0) OrElse (v >= 1)) Then
+                'Just give me a STRAIGHT LINE!  Right 45 degree angle.
+                suv = MakeConic(10 ^ 6)
+            Else
+                ' Worked example for S = (0.25, 0.5): g1 = 0.5, g2 = 0.25, g3 = 0.25, g4 = 2 and
+                ' g5 = 0.25. Then w1 ≈ −0.604 and w2 ≈ 0.104, giving rho1 ≈ −2.83 and rho2 ≈ 2.83,
+                ' so the weight is about 0.354.
+                g1 = (1.0F - v)
+                g2 = v - r
+                g3 = r
+                g4 = (2.0F * g3) / g2
+                g5 = g1 - g3
+
+                w1 = (-g3 - Math.Sqrt(g1 * g3))
+                w2 = (-g3 + Math.Sqrt(g1 * g3))
+                w3 = (2.0F * g3) / g2
+
+                ' g5 = 0 means the point lies on the anti-diagonal r + v = 1. There both rho
+                ' values would equal −w3 and be negative, hence this separate weight; (0.25, 0.75)
+                ' gives 1.
+                If g5 = 0.0F Then
+                    'SPECIAL CASE
+                    suv = MakeConic(g2 / (2.0F * g3))
+                Else
+
+                    Dim rho1 = ((g4 * (g5 / w1)) - w3)
+                    Dim rho2 = ((g4 * (g5 / w2)) - w3)
+
+                    ' The first non-negative rho wins. If both are negative, suv stays Nothing and
+                    ' the straight line is returned.
+                    If rho1 >= 0 Then
+                        suv = MakeConic(1.0F / rho1)
+                    ElseIf rho2 >= 0 Then
+                        suv = MakeConic(1.0F / rho2)
+                    End If
+                End If
+            End If
         End If
-      End If
-      ' A grip on the diagonal, or no usable weight, falls back to the straight line y = x. This
-      ' matches the identity that ValueAt returns when Cx = Cy.
-      If (conic Is Nothing) Then
-        Return New LineCurve(New Point3d(0, 0, 0), New Point3d(1, 1, 0)).ToNurbsCurve
-      End If
 
-      ' Points below the diagonal were fitted as (1 - x, 1 - y). The finished curve is then
-      ' mirrored across the line y = x.
-      If (S.X > S.Y) Then
-        Dim xform As Transform = Transform.Mirror(New Point3d(0, 0, 0), New Vector3d(-1, 1, 0))
-        conic.Transform(xform)
-      End If
+        If suv Is Nothing Then
+            pt = New Point3d(0, 0, 0)
+            ps = New Point3d(1, 1, 0)
+            Dim ln As LineCurve = New LineCurve(pt, ps)
+            Return ln.ToNurbsCurve()
+        End If
 
-      Return conic
+        If S.X > S.Y Then
+            'FLIP THE CURVE ACROSS THE 45 LINE
+            pt = New Point3d(0, 0, 0)
+            ' The mirror plane passes through the origin with normal (−1, 1), so it swaps x and y.
+            xtmp = Transform.Mirror(pt, New Vector3d(-1, 1, 0))
+            suv.Transform(xtmp)
+        End If
+
+        Return suv
     End Function
-    Protected Function MakeConic(w As Double) As Rhino.Geometry.NurbsCurve
-      ' Rational, order 3, three control points, clamped knots 0, 0, 1, 1: one conic span from
-      ' (0,0) to (1,1) whose middle point carries the weight w.
-      Dim nc_conic = New NurbsCurve(3, True, 3, 3)
-      nc_conic.Points(0) = New ControlPoint(0.0, 0.0, 0.0)
-      nc_conic.Points(1) = New ControlPoint(0.0, w, 0.0, w)
-      nc_conic.Points(2) = New ControlPoint(1.0, 1.0, 0.0)
-      nc_conic.Knots(0) = 0.0
-      nc_conic.Knots(1) = 0.0
-      nc_conic.Knots(2) = 1.0
-      nc_conic.Knots(3) = 1.0
-      Return nc_conic
+    Protected Function MakeConic(ByVal w As Double) As NurbsCurve
+        ' A rational curve of order 3 (degree 2) with three control points. The clamped knots 0,
+        ' 0, 1, 1 make it a single span.
+        Dim suv As New NurbsCurve(3, True, 3, 3)
+        suv.Points(0) = New ControlPoint(0, 0, 0)
+        suv.Points(1) = New ControlPoint(0, w, 0, w)
+        suv.Points(2) = New ControlPoint(1, 1, 0)
+
+        suv.Knots(0) = 0
+        suv.Knots(1) = 0
+        suv.Knots(2) = 1
+        suv.Knots(3) = 1
+
+        Return suv
     End Function
 
-    Public Overrides Function GDI_GraphPath(reg As System.Drawing.RectangleF) As System.Drawing.PointF()
-      Return CurveToPointFArray(Curve, reg)
+    Public Overrides Function GDI_GraphPath(ByVal reg As RectangleF) As PointF()
+        Return GH_AbstractGraph.CurveToPointFArray(Me.Curve(), reg)
     End Function
-
-#End Region
-
-#Region "Evaluation"
-
     Public Overrides Function ValueAt(ByVal t As Double) As Double
-      If (t <= 0.0) Then Return 0.0
-      If (t >= 1.0) Then Return 1.0
-
-      Dim delta As Double = 0.000001
-      If (Me.Cx = Me.Cy) Then Return t
-      ' These thresholds match IsValid. Where it reports False, the value is a constant 0 or 1.
-      If (Me.Cy < delta OrElse Me.Cx > 1.0 - delta) Then Return 0.0
-      If (Me.Cx < delta OrElse Me.Cy > 1.0 - delta) Then Return 1.0
-
-      Return IntersectionEvaluate(Curve, t)
+        If (t <= 0) Then Return 0
+        If (t >= 1) Then Return 1
+        Dim TOL As Double = 0.000001
+        ' A grip on the diagonal gives the identity map, which matches the straight line FitConic
+        ' returns for r = v.
+        If (Me.Cx = Me.Cy) Then Return t
+        ' These are the same positions IsValid rejects. They return a flat 0 or 1 without building
+        ' the curve.
+        If (Me.Cy < TOL) OrElse (Me.Cx > (1 - TOL)) Then Return 0
+        If (Me.Cx < TOL) OrElse (Me.Cy > (1 - TOL)) Then Return 1
+        Return GH_AbstractGraph.IntersectionEvaluate(Me.Curve(), t)
     End Function
-
-#End Region
-
-#Region "Grips and stuff"
-
     Protected Overrides Sub UpdateEquation()
-      ' Dropping the cached curve first makes the next Curve call refit from the new grip.
-      DestroyCurve()
-      Me.Cx = MyBase.Grips.Item(0).X
-      Me.Cy = MyBase.Grips.Item(0).Y
+        ' The cached curve must be dropped so the next Curve call refits it to the moved grip.
+        Me.DestroyCurve()
+        Me.Cx = Me.Grips(0).X
+        Me.Cy = Me.Grips(0).Y
     End Sub
+
     Public Overrides ReadOnly Property IsValid() As Boolean
-      Get
-        If (Me.Cx = Me.Cy) Then Return True
-        Dim delta As Double = 0.000001
-        If (Me.Cy < delta OrElse Me.Cx > 1.0 - delta) Then Return False
-        If (Me.Cx < delta OrElse Me.Cy > 1.0 - delta) Then Return False
+        Get
+            If (Me.Cx = Me.Cy) Then Return True
+
+            Dim TOL As Double = 0.000001
+            If (Me.Cy < TOL) OrElse (Me.Cx > (1 - TOL)) Then Return False
+            If (Me.Cx < TOL) OrElse (Me.Cy > (1 - TOL)) Then Return False
+            Return True
+        End Get
+    End Property
+    Public Overrides ReadOnly Property GraphTypeID() As Guid
+        Get
+            Return New Guid("{C6FB0727-30DA-47ff-AC6A-692624676835}")
+        End Get
+    End Property
+    Public Overrides ReadOnly Property Icon_16x16() As Image
+        Get
+            Return My.Resources.Res_ContextMenu.Graph_Conic_16x16
+        End Get
+    End Property
+
+    Public Overrides Function Write(ByVal writer As GH_IWriter) As Boolean
+        ' These key names must match the ones Read looks up.
+        writer.SetDouble("Cx", Cx)
+        writer.SetDouble("Cy", Cy)
         Return True
-      End Get
-    End Property
-
-#End Region
-
-#Region "IO"
-
-    Public Overrides ReadOnly Property GraphTypeID() As System.Guid
-      Get
-        Return New Guid("{C6FB0727-30DA-47ff-AC6A-692624676835}")
-      End Get
-    End Property
-    Public Overrides ReadOnly Property Icon_16x16() As System.Drawing.Image
-      Get
-        Return My.Resources.Res_ContextMenu.Graph_Conic_16x16
-      End Get
-    End Property
-
-    Public Overrides Function Write(ByVal writer As GH_IO.Serialization.GH_IWriter) As Boolean
-      writer.SetDouble("Cx", Me.Cx)
-      writer.SetDouble("Cy", Me.Cy)
-      Return True
     End Function
-    Public Overrides Function Read(ByVal reader As GH_IO.Serialization.GH_IReader) As Boolean
-      MyBase.ClearGrips()
-      Me.Cx = reader.GetDouble("Cx")
-      Me.Cy = reader.GetDouble("Cy")
-      Me.CreateGrips()
+    Public Overrides Function Read(ByVal reader As GH_IReader) As Boolean
+        Me.ClearGrips()
 
-      Return True
+        Cx = reader.GetDouble("Cx")
+        Cy = reader.GetDouble("Cy")
+
+        Me.CreateGrips()
+        Return True
     End Function
 
-#End Region
-
-  End Class
+End Class
 End Namespace

@@ -1,222 +1,280 @@
 Imports System
 Imports System.Drawing
-Imports System.Drawing.Drawing2D
+Imports System.Collections
+Imports System.Collections.Generic
 Imports System.Windows.Forms
+Imports System.Drawing.Imaging
+Imports System.Drawing.Drawing2D
+
+Imports Rhino.Geometry
 Imports GH_IO.Serialization
 Imports Grasshopper.Kernel
-Imports Grasshopper.Kernel.Attributes
-Imports Grasshopper.Kernel.Data
-Imports Grasshopper.Kernel.Parameters
 Imports Grasshopper.Kernel.Types
-Imports Grasshopper.GUI
+Imports Grasshopper.Kernel.Data
+Imports Grasshopper.Kernel.Special
 Imports Grasshopper.GUI.Canvas
-Imports Grasshopper.Kernel.Undo.Actions
-Imports System.Drawing.Text
-Imports System.Linq
-Imports Rhino.Geometry
+Imports Grasshopper.GUI
+Imports Grasshopper.GUI.HTML
+
 
 Namespace Grasshopper.Kernel.Parameters
+  ''' <summary>
+  ''' Floating parameter that merges the data of all its sources into one tree, optionally without
+  ''' drawing the connecting wires.
+  ''' </summary>
   Public Class GH_Receiver
     Inherits GH_Param(Of IGH_Goo)
 
-#Region "Enums"
-
+#Region " Members "
     ''' <summary>
-    ''' Stored in files as its integer value, so renumbering these members changes how saved files
-    ''' load.
+    ''' Defaults are wires shown only while selected, with the tag drawn.
     ''' </summary>
-    Public Enum GH_WireAppearance
-      Normal = 0
-      Send = 1
-      Receive = 2
+    Protected m_appearance As GH_WireAppearance = GH_WireAppearance.selected
+    Protected m_drawtag As Boolean = True
+#End Region
+
+#Region " Sub Classes "
+    ''' <summary>
+    ''' These integer values match what Write stores under "DrawWires".
+    ''' </summary>
+    Public Enum GH_WireAppearance As Integer
+      never = 0
+      selected = 1
+      always = 2
     End Enum
 #End Region
 
-#Region "Values"
+#Region " Constructors "
+    ''' <summary>
+    ''' Designated constructor.
+    ''' </summary>
+    Public Sub New()
+      MyBase.New(New GH_InstanceDescription("Receiver", "Receiver", "A data receiver object.", "Params", "Primitive"))
 
+    End Sub
+#End Region
+
+#Region " Overrides "
     Public Overrides Sub CreateAttributes()
       m_attributes = New GH_ReceiverAttributes(Me)
     End Sub
+#End Region
 
+#Region " Sources "
     Protected Overrides Function InstantiateT() As IGH_Goo
-      ' Nothing is returned, so this parameter never creates a default value of its own.
-      Return Nothing
+      Return New GH_ObjectWrapper()
     End Function
-
-    ''' <summary>
-    ''' Collect sources for time slices, then reduce across sources, finally reduce actual branches.
-    ''' </summary>
     Protected Overrides Sub CollectVolatileData_FromSources()
-      ' When collection is switched off, the data from the last run is kept untouched.
-      If Not m_collect_volatile_data Then Return
+      ' Cleared before the early return, so a receiver with no sources ends up empty instead of
+      ' keeping old data.
+      MyBase.ClearData()
+      If Me.SourceCount = 0 Then Return
 
-      ' Cleared before collecting so that items from earlier runs never mix with the new ones.
-      m_data.ClearData()
+      For Each Source As IGH_Param In Me.Sources
+        ' Each source is collected before its phase is checked, so upstream data is solved on
+        ' demand.
+        Source.CollectData()    'Collect all the data of our input parameter...
 
-      'Let all data-sources add their data to the accumulation buffer.
-      'We call our complicated method that takes sources, branch reduction
-      'polynomial shapes and reduction level override into account.
-      CollectVolatileData_Custom()
+        ' Sources that are still blank or mid-solution are skipped, and none of their data reaches
+        ' the merged tree.
+        If Source.Phase <> GH_SolutionPhase.Collected AndAlso Source.Phase <> GH_SolutionPhase.Computed Then Continue For
+        'Don't merge from any initialised or actively solving values!
+        If TypeOf Source Is Param_GenericObject Then
+          'Careful merging needed in this case!
+          m_data.MergeStructure(DirectCast(Source.VolatileData, GH_Structure(Of IGH_Goo)))
+        Else
+          'Manual append needed in this case
+          For i As Integer = 0 To Source.VolatileData.PathCount - 1
+            ' Each branch is appended under its own path. Branches from several sources that share
+            ' a path therefore end up in one branch, in source order.
+            Dim p As GH_Path = Source.VolatileData.Paths(i)
+            Dim list As IList = Source.VolatileData.Branch(i)
 
-      'This writes the collected data to the target data tree.
-      'We use a special method that supports simplification settings.
-      TransferDataBetweenStructures(m_data_accumulation, m_data)
+            ' An empty branch still gets its path, so the source's tree shape is kept.
+            If list.Count = 0 Then
+              m_data.EnsurePath(p)
+            Else
+              Dim items As New List(Of IGH_Goo)(list.Count)
+              For j As Integer = 0 To list.Count - 1
+                ' Items that are not IGH_Goo become Nothing entries rather than being dropped.
+                ' This keeps item indices aligned with the source branch.
+                Dim item As IGH_Goo = TryCast(list(j), IGH_Goo)
+                items.Add(item)
+              Next
+
+              m_data.AppendRange(items, p)
+            End If
+          Next
+
+        End If
+      Next
+      m_data.TrimExcess()
     End Sub
+#End Region
 
-    Private m_wire_appearance As GH_WireAppearance = GH_WireAppearance.Normal
-
-    ''' <summary>
-    ''' Access property to wire appearance.
-    ''' </summary>
+#Region " Properties "
     Public Property WireAppearance As GH_WireAppearance
       Get
-        Return m_wire_appearance
+        Return m_appearance
       End Get
-      Set(ByVal value As GH_WireAppearance)
-        ' Unlike DrawTag, changing the appearance neither expires the solution nor redraws.
-        m_wire_appearance = value
+      Set(value As GH_WireAppearance)
+        m_appearance = value
       End Set
     End Property
-
-    Private m_draw_tag As Boolean = True
-
-    ''' <summary>
-    ''' Access property to the Receiver tag renderer switch.
-    ''' </summary>
     Public Property DrawTag As Boolean
       Get
-        Return m_draw_tag
+        Return m_drawtag
       End Get
       Set(value As Boolean)
-        m_draw_tag = value
-        ' The solution is expired without recomputing right away, then the canvas is redrawn to
-        ' show or hide the tag.
-        ExpireSolution(False)
-        Instances.RedrawAll()
+        m_drawtag = value
       End Set
     End Property
+#End Region
 
+#Region " Overrides "
     Public Overrides ReadOnly Property Kind As GH_ParamKind
       Get
         Return GH_ParamKind.floating
       End Get
     End Property
-
-    ''' <summary>
-    ''' Represents this Parameter's Unique ID
-    ''' </summary>
-    Public Overrides ReadOnly Property ComponentGuid As Guid
-      Get
-        Return New Guid("9d9ab0e0-d398-4523-b7ac-f224dad00d10")
-      End Get
-    End Property
-
-    ''' <summary>
-    ''' Represents this parameters exposure level.
-    ''' </summary>
-    Public Overrides ReadOnly Property Exposure As GH_Exposure
-      Get
-        Return GH_Exposure.quinary
-      End Get
-    End Property
-
-    Protected Overrides ReadOnly Property Icon As Drawing.Bitmap
-      Get
-        Return My.Resources.IconPanel_Receiver
-      End Get
-    End Property
-
     Public Overrides ReadOnly Property InstanceDescription As String
       Get
-        If (SourceCount = 0) Then
-          ' With no sources, the description ignores any stored data.
-          Return "Empty receiver"
+        Dim count As Integer = Me.VolatileDataCount
+        Dim srcs As Integer = Me.SourceCount
+
+        Select Case srcs
+          Case 0
+            Return String.Format("Empty Receiver", Me.TypeName)
+          Case 1
+            ' The count is the total over all sources, not per emitter.
+            Return String.Format("{0} values received from 1 emitter…", count) + System.Environment.NewLine + VolatileDataDescription
+          Case Else
+            Return String.Format("{0} values received from {1} emitters…", count, srcs) + System.Environment.NewLine + VolatileDataDescription
+        End Select
+      End Get
+    End Property
+    Public Overrides Function AppendMenuItems(menu As ToolStripDropDown) As Boolean
+      Menu_AppendObjectNameEx(menu)
+      Menu_AppendSeparator(menu)
+      Dim m_DspMenu As ToolStripMenuItem = Menu_AppendItem(menu, "Wire Display")
+      Menu_AppendItem(m_DspMenu.DropDown, "Selected", AddressOf Menu_DrawSelectedClicked, True, WireAppearance = GH_WireAppearance.selected)
+      Menu_AppendItem(m_DspMenu.DropDown, "Always", AddressOf Menu_DrawAlwaysClicked, True, WireAppearance = GH_WireAppearance.always)
+      Menu_AppendItem(m_DspMenu.DropDown, "Never", AddressOf Menu_DrawNeverClicked, True, WireAppearance = GH_WireAppearance.never)
+      Menu_AppendItem(menu, "Draw Tag", AddressOf Menu_DrawTagClicked, True, DrawTag)
+      Menu_AppendSeparator(menu)
+      Menu_AppendGotoSources(menu)
+      Menu_AppendSeparator(menu)
+      Menu_AppendDisconnectWires(menu)
+      Menu_AppendSeparator(menu)
+      Menu_AppendObjectHelp(menu)
+      Return True
+    End Function
+    Private Sub Menu_DrawNeverClicked(ByVal sender As System.Object, ByVal e As System.EventArgs)
+      Me.WireAppearance = GH_WireAppearance.never
+      Instances.RedrawCanvas()
+    End Sub
+    Private Sub Menu_DrawSelectedClicked(ByVal sender As System.Object, ByVal e As System.EventArgs)
+      Me.WireAppearance = GH_WireAppearance.selected
+      Instances.RedrawCanvas()
+    End Sub
+    Private Sub Menu_DrawAlwaysClicked(ByVal sender As System.Object, ByVal e As System.EventArgs)
+      Me.WireAppearance = GH_WireAppearance.always
+      Instances.RedrawCanvas()
+    End Sub
+    Private Sub Menu_DrawTagClicked(ByVal sender As System.Object, ByVal e As System.EventArgs)
+      Me.DrawTag = Not Me.DrawTag
+      Instances.RedrawCanvas()
+    End Sub
+    Protected Sub Menu_AppendGotoSources(ByVal menu As ToolStripDropDown)
+      If Me.SourceCount = 0 Then
+        Menu_AppendItem(menu, "Go to…", Nothing, False)
+      Else
+        Dim m_main As ToolStripMenuItem = Menu_AppendItem(menu, "Go to…")
+
+        For Each Source As IGH_Param In Me.Sources
+          ' The source is kept in Tag. The click handler matches it by reference against the
+          ' current sources, so a source removed after the menu opened does nothing.
+          Dim m_obj As ToolStripMenuItem = Menu_AppendItem(m_main.DropDown, Source.Attributes.PathName, AddressOf Menu_GoToSourceClicked, Source.Icon_24x24)
+          m_obj.Tag = Source
+        Next
+      End If
+    End Sub
+    Private Sub Menu_GoToSourceClicked(ByVal sender As Object, ByVal e As EventArgs)
+      Dim item As ToolStripMenuItem = DirectCast(sender, ToolStripMenuItem)
+      For Each Source As IGH_Param In Me.Sources
+        If Source Is item.Tag Then
+          Dim vport As Grasshopper.GUI.Canvas.GH_Viewport = Instances.ActiveCanvas.Viewport
+          Dim box As RectangleF = Source.Attributes.Bounds
+          Dim coord As PointF = New PointF(box.Left, box.Top)
+
+          ' Moves to the centre of the source bounds. For example, a box at (100, 40) sized 60 by
+          ' 20 gives (130, 50).
+          coord.X += 0.5F * box.Width
+          coord.Y += 0.5F * box.Height
+
+          ' Target view centred on the source at zoom 1.
+          Dim view As GH_NamedView = New GH_NamedView(String.Empty, coord, 1.0F, GH_NamedViewType.target)
+          view.SetToViewport(Instances.ActiveCanvas, 500)
+
+          Exit For
         End If
-        Dim _Type_name As String = "Objects"
-        If (VolatileDataCount = 1) Then
-          ' For a single item, the first entry of the flattened data is shown.
-          Return String.Concat(New String() {Name, " (Value: ", VolatileData.AllData(True).First().ToString, " {", _Type_name, "})"})
-        End If
-        Return String.Concat(New String() {Name, " (Collection of ", VolatileDataCount.ToString, " ", _Type_name, ")"})
+      Next
+    End Sub
+    Protected Friend Overrides Function HtmlHelp_Source() As String
+      Dim html As GH_HtmlFormatter = New GH_HtmlFormatter(Me)
+      html.Title = "Data Receiver"
+      html.Description = "A Data receiver object allows you to transmit data across a Grasshopper network without a visible connection wire. This is useful in cases where the complexity of a network erodes the readability. <BR><BR>" +
+          " By default receiver wires are only drawn when the Object is selected, but you can disable them entirely via the menu."
+      html.ContactURI = "https://forum.example/"
+      html.AddRemark("When the wire is not shown, the Receiver object will have a little floating number in front of it which represents the number of sources it is receiving data from.",
+                     GH_HtmlFormatterPalette.Black, GH_HtmlFormatterPalette.White)
+      Return html.HtmlFormat
+    End Function
+    Public Overrides ReadOnly Property ComponentGuid As Guid
+      Get
+        Return New Guid("{F19B8C33-DFF2-4cc2-B95B-B4005FF3C10C}")
+      End Get
+    End Property
+    Public Overrides ReadOnly Property Exposure As GH_Exposure
+      Get
+        Return GH_Exposure.hidden
+      End Get
+    End Property
+    Protected Overrides ReadOnly Property Icon As Bitmap
+      Get
+        Return My.Resources.Res_ObjectIcons.Param_Receiver_24x24
       End Get
     End Property
 
-    ''' <summary>
-    ''' Builds the whole menu itself without calling the base. Items shown depend on the workbench
-    ''' menu settings.
-    ''' </summary>
-    Public Overrides Function AppendMenuItems(ByVal menu As System.Windows.Forms.ToolStripDropDown) As Boolean
-      Menu_AppendItem(menu, "Collection of " + TypeName)
-      Menu_AppendSeparator(menu)
-      Menu_AppendPreviewItem(menu)
-      Menu_AppendDrawTag(menu)
-      Menu_AppendWireDisplay(menu)
-      Menu_AppendDisconnectWires(menu)
-      Menu_AppendDestroyPersistent(menu)
-      Menu_AppendInternaliseData(menu)
-      Menu_AppendSeparator(menu)
+    Public Overrides Function Write(writer As GH_IWriter) As Boolean
+      writer.SetBoolean("DrawTag", Me.DrawTag)
+      Select Case Me.WireAppearance
+        ' A WireAppearance outside the three named values writes no "DrawWires" entry.
+        Case GH_WireAppearance.never : writer.SetInt32("DrawWires", 0)
+        Case GH_WireAppearance.selected : writer.SetInt32("DrawWires", 1)
+        Case GH_WireAppearance.always : writer.SetInt32("DrawWires", 2)
+      End Select
 
-      If Workbench.ParameterWorkbenchMenu.Join Then
-        Menu_AppendItem(menu, "Simplify Geometry", AddressOf JoinGeometry, True)
-        Menu_AppendSeparator(menu)
-      End If
-
-      Menu_AppendSeparator(menu)
-      Menu_AppendGotoSources(menu)
-      Menu_AppendExtractParameter(menu)
-      Menu_AppendSeparator(menu)
-      Menu_AppendRuntimeMessages(menu)
-      Return True
+      Return MyBase.Write(writer)
     End Function
+    Public Overrides Function Read(reader As GH_IReader) As Boolean
+      Me.DrawTag = reader.GetBoolean("DrawTag")
+      ' Any value other than 0 or 2, including out-of-range numbers, reads back as selected.
+      Select Case reader.GetInt32("DrawWires")
+        Case 0
+          Me.WireAppearance = GH_WireAppearance.never
+        Case 2
+          Me.WireAppearance = GH_WireAppearance.always
+        Case Else
+          Me.WireAppearance = GH_WireAppearance.selected
+      End Select
 
-    Protected Sub Menu_AppendGotoSources(ByVal menu As ToolStripDropDown)
-      If Workbench.ParameterWorkbenchMenu.GotoSources Then
-        ' The item is disabled when Menu_CanGotoSources returns false.
-        Menu_AppendItem(menu, "Show Sources", AddressOf Menu_GotoSource, Menu_CanGotoSources())
-        Menu_AppendSeparator(menu)
-      End If
-    End Sub
-
-    Protected Friend Overrides Function HtmlHelp_Source() As String
-
-      Dim help = Grasshopper.CentralSettings.HelpServer
-      If help Is Nothing OrElse Not Grasshopper.CentralSettings.HelpBrowser = "Grasshopper" Then
-        ' Without a help server, or with another help browser configured, the fixed address is
-        ' returned instead of the page.
-        Return "http://help.example/labs/explode"
-      End If
-
-      Dim page = My.Resources.HelpResources.param_receiver
-      If (help IsNot Nothing) Then
-        Return help.ReplacePageContent(page)
-      End If
-
-      Return "http://help.example/labs/explode"
-
-    End Function
-
-    Public Overrides Function Write(ByVal writer As GH_IWriter) As Boolean
-      MyBase.Write(writer)
-      ' The appearance is stored as an integer, matching the enum values.
-      writer.SetInt32("WireAppearance", CInt(m_wire_appearance))
-      writer.SetBoolean("DrawTag", m_draw_tag)
-      Return True
-    End Function
-
-    Public Overrides Function Read(ByVal reader As GH_IReader) As Boolean
-      MyBase.Read(reader)
-      ' Missing keys leave the field defaults (Normal and True) in place.
-      If reader.ItemExists("WireAppearance") Then
-        ' CType does not check the range, so an unknown number is kept as is.
-        m_wire_appearance = CType(reader.GetInt32("WireAppearance"), GH_WireAppearance)
-      End If
-      If reader.ItemExists("DrawTag") Then
-        m_draw_tag = reader.GetBoolean("DrawTag")
-      End If
-      Return True
+      Return MyBase.Read(reader)
     End Function
 
 #End Region
 
+
   End Class
+
 End Namespace

@@ -1,155 +1,178 @@
-Imports System.Drawing
 Imports Grasshopper.GUI
 Imports Grasshopper.GUI.Base
-Imports Grasshopper.Kernel.Attributes
+Imports Grasshopper.GUI.Canvas
+Imports Grasshopper.GUI.HTML
+Imports Grasshopper.Kernel
 Imports Grasshopper.Kernel.Data
 Imports Grasshopper.Kernel.Types
-Imports Rhino
+
 Imports Rhino.Geometry
-Imports Rhino.Runtime
-Imports Rhino.Render
 Imports Rhino.DocObjects
 
+
 Namespace Grasshopper.Kernel.Parameters
-  ''' <summary>
-  ''' Persistent parameter holding centermarks. It draws them in viewports and can bake them into a
-  ''' Rhino document.
-  ''' </summary>
-  Public Class Param_Centermark
-    Inherits GH_PersistentGeometryParam(Of GH_Centermark)
-    Implements IGH_PreviewObject
-    Implements IGH_BakeAwareObject
-
-
-#Region "Constructor"
-    Public Sub New()
-      MyBase.New(New GH_InstanceDescription("Centermark", "Centermark", "Contains a collection of centermarks", "Params", "Geometry"))
-    End Sub
-#End Region
-
-#Region "Custom UI"
-    Protected Overrides Function InstantiateT() As GH_Centermark
-      Return New GH_Centermark()
-    End Function
-
     ''' <summary>
-    ''' Only a raw Centermark is wrapped directly. Every other input gets Nothing from this method.
+    ''' Parameter that holds centermarks in a data tree. Users can pick them from the model, preview
+    ''' them as wires and bake them back.
     ''' </summary>
-    Protected Overrides Function PreferredCast(data As Object) As GH_Centermark
-      If TypeOf data Is Centermark Then
-        Return New GH_Centermark(DirectCast(data, Centermark))
-      End If
-      Return Nothing
-    End Function
+    Public Class Param_Centermark
+        Inherits GH_PersistentGeometryParam(Of GH_Centermark)
+        Implements IGH_PreviewObject, IGH_BakeAwareObject
 
-    ''' <summary>
-    ''' A prompt that returns Nothing is reported as a cancel.
-    ''' </summary>
-    Protected Overrides Function Prompt_Singular(ByRef value As GH_Centermark) As GH_GetterResult
-      value = Getters.GH_CentermarkGetter.GetCentermark()
-      If value Is Nothing Then
-        Return GH_GetterResult.cancel
-      End If
 
-      Return GH_GetterResult.success
-    End Function
+        ''' <summary>
+        ''' Initializes a new instance of the Param_Centermark class.
+        ''' </summary>
+        Public Sub New()
+            ' Name and nickname are the same. The last two arguments place the parameter in the
+            ' Params tab, Geometry group.
+            MyBase.New(New GH_InstanceDescription("Centermark", "Centermark", "Contains a collection of centermarks", "Params", "Geometry"))
+        End Sub
 
-    Protected Overrides Function Prompt_Plural(ByRef values As List(Of GH_Centermark)) As GH_GetterResult
-      values = Getters.GH_CentermarkGetter.GetCentermarks()
-      ' An empty selection is treated the same as a cancelled prompt.
-      If values Is Nothing OrElse values.Count = 0 Then
-        Return GH_GetterResult.cancel
-      End If
+        Protected Overrides Function InstantiateT() As GH_Centermark
+            Return New GH_Centermark()
+        End Function
 
-      Return GH_GetterResult.success
-    End Function
+#Region "preview"
+        ''' <summary>
+        ''' Preview starts visible, and only the Hidden property changes this flag.
+        ''' </summary>
+        Private _hidden As Boolean = False
 
+        Public Overrides ReadOnly Property ComponentGuid() As System.Guid
+            Get
+                ' This id identifies the parameter type in saved definitions. Changing it stops
+                ' existing files from resolving to this class.
+                Return New Guid("{71dfdc22-9723-4c6a-a541-a7b25c66b1a2}")
+            End Get
+        End Property
 #End Region
 
-    Public Overrides ReadOnly Property ComponentGuid() As Guid
-      Get
-        ' Identifies this parameter type, so it must stay fixed and unique.
-        Return New Guid("{71dfdc22-9723-4c6a-a541-a7b25c66b1a2}")
-      End Get
-    End Property
+        Protected Overrides Function Prompt_Plural(ByRef values As System.Collections.Generic.List(Of GH_Centermark)) As GH_GetterResult
+            values = Getters.GH_CentermarkGetter.GetCentermarks()
+            ' A null or empty pick counts as a cancel, so picking zero centermarks never reports
+            ' success.
+            Return If(values Is Nothing OrElse values.Count = 0, GH_GetterResult.cancel, GH_GetterResult.success)
+        End Function
 
-    Public Overrides ReadOnly Property Exposure() As GH_Exposure
-      Get
-        Return GH_Exposure.quarternary Or GH_Exposure.dropdown
-      End Get
-    End Property
+        Protected Overrides Function Prompt_Singular(ByRef value As GH_Centermark) As GH_GetterResult
+            value = Getters.GH_CentermarkGetter.GetCentermark()
+            ' A null result from the getter means the pick was aborted.
+            Return If(value Is Nothing, GH_GetterResult.cancel, GH_GetterResult.success)
+        End Function
 
-    Protected Overrides ReadOnly Property Icon() As Bitmap
-      Get
-        Return My.Resources.Res_ObjectIcons.Param_Centermark_24x24
-      End Get
-    End Property
+        ''' <summary>
+        ''' This override is left empty, so no collection-management entries are added to this
+        ''' parameter's menu.
+        ''' </summary>
+        Protected Overrides Sub Menu_AppendManageCollection(ByVal menu As ToolStripDropDown)
+        End Sub
 
-#Region "Menu & Name"
-    Protected Friend Overrides Function HtmlHelp_Source() As String
-      Dim html As New GUI.HTML.GH_HtmlFormatter(Me) With {
-        .Title = "Centermark parameter",
-        .Description = "Represents a collection of centermarks.",
-        .ContactURI = "https://forum.example/"
-      }
+        Protected Overrides Function PreferredCast(ByVal data As Object) As GH_Centermark
+            If TypeOf data Is Centermark Then
+                Return New GH_Centermark(CType(data, Rhino.Geometry.Centermark))
+            End If
 
-      Return html.HtmlFormat()
-    End Function
+            Return Nothing
+        End Function
 
-#End Region
+        Public Overrides ReadOnly Property Exposure() As GH_Exposure
+            Get
+                ' The tier flag chooses the toolbar row, and dropdown keeps the icon in the
+                ' panel's dropdown.
+                Return GH_Exposure.quarternary Or GH_Exposure.dropdown
+            End Get
+        End Property
 
-#Region "Params draw"
+        Protected Overrides ReadOnly Property Icon() As Bitmap
+            Get
+                Return My.Resources.Res_ObjectIcons.Param_Centermark_24x24
+            End Get
+        End Property
 
-    Property Hidden As Boolean Implements IGH_PreviewObject.Hidden
 
-    ReadOnly Property IsPreviewCapable As Boolean Implements IGH_PreviewObject.IsPreviewCapable
-      Get
-        Return True
-      End Get
-    End Property
+        Protected Friend Overrides Function HtmlHelp_Source() As String
+            Dim html As New GH_HtmlFormatter(Me)
+            html.Title = "Centermark parameter"
+            html.Description = "Represents a collection of centermarks."
+            html.ContactURI = "https://forum.example/"
+            Return html.HtmlFormat
+        End Function
 
-    ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewObject.ClippingBox
-      Get
-        Return Preview_ComputeClippingBox()
-      End Get
-    End Property
+        Public Overloads Overrides Function Read(reader As GH_IO.Serialization.GH_IReader) As Boolean
+            Return MyBase.Read(reader)
+        End Function
 
-    ''' <summary>
-    ''' Centermarks are drawn as wires only, so the mesh pass does nothing.
-    ''' </summary>
-    Public Overloads Sub DrawViewportMeshes(args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportMeshes
-    End Sub
+        Public Property Hidden() As Boolean Implements IGH_PreviewObject.Hidden
+            Get
+                Return _hidden
+            End Get
+            Set(Value As Boolean)
+                _hidden = Value
+            End Set
+        End Property
 
-    Public Overloads Sub DrawViewportWires(args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportWires
-      ' Both preview modes draw the same wires. Any other mode draws nothing.
-      Select Case args.Document.PreviewMode
-        Case GH_PreviewMode.Wireframe
-          Call Preview_DrawWires(args)
-        Case GH_PreviewMode.Shaded
-          Call Preview_DrawWires(args)
-      End Select
-    End Sub
+        Public ReadOnly Property IsPreviewCapable() As Boolean Implements IGH_PreviewObject.IsPreviewCapable
+            Get
+                Return True
+            End Get
+        End Property
 
-#End Region
+        Public ReadOnly Property ClippingBox() As BoundingBox Implements IGH_PreviewObject.ClippingBox
+            Get
+                ' The box is computed from the stored data, so previews are not clipped away.
+                Return Preview_ComputeClippingBox()
+            End Get
+        End Property
 
-    ReadOnly Property IsBakeCapable As Boolean Implements IGH_BakeAwareObject.IsBakeCapable
-      Get
-        ' Baking is offered only when the parameter holds data.
-        Return Not m_data.IsEmpty
-      End Get
-    End Property
+        Public Sub DrawViewportMeshes(args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportMeshes
+        End Sub
 
-    Public Sub BakeGeometry(doc As RhinoDoc, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
-      ' Forwards with Nothing as the attributes.
-      BakeGeometry(doc, Nothing, obj_ids)
-    End Sub
+        Public Sub DrawViewportWires(args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportWires
+            ' Only Wireframe and Shaded modes draw; any other preview mode draws nothing. Meshes
+            ' are never drawn for this type.
+            Select Case args.Document.PreviewMode
+                Case GH_PreviewMode.Wireframe, GH_PreviewMode.Shaded
+                    Preview_DrawWires(args)
+            End Select
+        End Sub
 
-    Public Sub BakeGeometry(doc As RhinoDoc, att As ObjectAttributes, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
-      ' The bake utility is bound to the document that owns this parameter.
-      Dim bake As GH_BakeUtility = New GH_BakeUtility(OnPingDocument())
-      bake.BakeObjects(m_data, att, doc)
-      ' AddRange appends the ids, so entries already in obj_ids are kept.
-      obj_ids.AddRange(bake.BakedIds)
-    End Sub
-  End Class 'end class
-End Namespace 'end namespace
+        Public ReadOnly Property IsBakeCapable() As Boolean Implements IGH_BakeAwareObject.IsBakeCapable
+            Get
+                ' Bake is offered only when the stored tree holds data.
+                Return Not m_data.IsEmpty
+            End Get
+        End Property
+
+        Public Sub BakeGeometry(doc As Rhino.RhinoDoc, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
+            ' Passing Nothing as the attributes leaves the choice of attributes to each item's
+            ' bake.
+            BakeGeometry(doc, Nothing, obj_ids)
+        End Sub
+
+        Public Sub BakeGeometry(doc As Rhino.RhinoDoc, att As Rhino.DocObjects.ObjectAttributes, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
+            If m_data Is Nothing Then Return
+
+            Dim count As Integer = 0
+            ' Mode 1: There's no need to flatten the tree.
+            For Each o As Object In m_data
+                ' Iterating m_data visits every item of every branch. Null slots are skipped, so
+                ' they produce no bake.
+                If o Is Nothing Then Continue For
+
+                Dim nativeObject As GH_Centermark = CType(o, GH_Centermark)
+                Dim id As Guid = Guid.Empty
+
+                If nativeObject IsNot Nothing Then
+                    ' The id starts as Guid.Empty and receives the new object's id through the
+                    ' ByRef argument.
+                    nativeObject.BakeGeometry(doc, att, id)
+                    obj_ids.Add(id)
+                    count = count + 1
+                End If
+            Next
+        End Sub
+
+    End Class
+
+End Namespace

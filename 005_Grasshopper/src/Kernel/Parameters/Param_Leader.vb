@@ -1,142 +1,170 @@
-Imports Grasshopper.Kernel.Types
+Imports Grasshopper.GUI
+Imports Grasshopper.GUI.Base
+Imports Grasshopper.GUI.Canvas
+Imports Grasshopper.GUI.HTML
 Imports Grasshopper.Kernel
-Imports Grasshopper.Getters
-Imports Rhino
+Imports Grasshopper.Kernel.Data
+Imports Grasshopper.Kernel.Types
+
 Imports Rhino.Geometry
 Imports Rhino.DocObjects
 
+
 Namespace Grasshopper.Kernel.Parameters
-  ''' <summary>
-  ''' Parameter that holds Leader geometry.
-  ''' </summary>
-  Public Class Param_Leader
-    Inherits GH_PersistentGeometryParam(Of GH_Leader)
-    Implements IGH_PreviewObject, IGH_BakeAwareObject
-
     ''' <summary>
-    ''' Initializes a new instance of the Param_Leader class.
+    ''' Parameter that holds leaders in a data tree. Users can pick them from the model, preview
+    ''' them as wires and bake them back.
     ''' </summary>
-    Public Sub New()
-      MyBase.New(New GH_InstanceDescription("Leader", "Leader", "Contains a collection of leaders", "Params", "Geometry"))
-      ' Preview starts on, so leaders are drawn until the user hides them.
-      _hidden = False
-    End Sub
+    Public Class Param_Leader
+        Inherits GH_PersistentGeometryParam(Of GH_Leader)
+        Implements IGH_PreviewObject, IGH_BakeAwareObject
 
-#Region "Boilerplate component based methods"
-    Protected Overrides Function InstantiateT() As GH_Leader
-      Return New GH_Leader()
-    End Function
 
-    Protected Overrides Function PreferredCast(data As Object) As GH_Leader
-      ' Only a Leader is wrapped directly. Returning Nothing hands any other input to the base
-      ' class's general casting.
-      If TypeOf data Is Leader Then
-        Return New GH_Leader(DirectCast(data, Leader))
-      End If
-      Return Nothing
-    End Function
+        ''' <summary>
+        ''' Initializes a new instance of the Param_Leader class.
+        ''' </summary>
+        Public Sub New()
+            ' Name and nickname are the same. The last two arguments place the parameter in the
+            ' Params tab, Geometry group.
+            MyBase.New(New GH_InstanceDescription("Leader", "Leader", "Contains a collection of leaders", "Params", "Geometry"))
+        End Sub
 
-    Protected Overrides Function Prompt_Singular(ByRef value As GH_Leader) As GH_GetterResult
-      value = GH_LeaderGetter.GetLeader()
-      ' A Nothing from the getter, as when the pick is aborted, yields cancel.
-      Return If(value Is Nothing, GH_GetterResult.cancel, GH_GetterResult.success)
-    End Function
+        Protected Overrides Function InstantiateT() As GH_Leader
+            Return New GH_Leader()
+        End Function
 
-    Protected Overrides Function Prompt_Plural(ByRef values As List(Of GH_Leader)) As GH_GetterResult
-      values = GH_LeaderGetter.GetLeaders()
-      ' An empty list yields cancel too, so success always carries at least one leader.
-      Return If(values Is Nothing OrElse values.Count = 0, GH_GetterResult.cancel, GH_GetterResult.success)
-    End Function
+#Region "preview"
+        ''' <summary>
+        ''' Preview starts visible, and only the Hidden property changes this flag.
+        ''' </summary>
+        Private _hidden As Boolean = False
+
+        Public Overrides ReadOnly Property ComponentGuid() As System.Guid
+            Get
+                ' This id identifies the parameter type in saved definitions. Changing it stops
+                ' existing files from resolving to this class.
+                Return New Guid("{445f328a-45b3-4c67-a784-dc354a8992cd}")
+            End Get
+        End Property
 #End Region
 
-    Public Overrides ReadOnly Property ComponentGuid() As Guid
-      Get
-        ' Saved documents locate this parameter type by this GUID. It must stay fixed.
-        Return New Guid("{445f328a-45b3-4c67-a784-dc354a8992cd}")
-      End Get
-    End Property
-    Public Overrides ReadOnly Property Exposure() As GH_Exposure
-      Get
-        ' Panel section plus dropdown placement, combined as flags.
-        Return GH_Exposure.quarternary Or GH_Exposure.dropdown
-      End Get
-    End Property
-    Protected Overrides ReadOnly Property Icon As Bitmap
-      Get
-        Return My.Resources.Res_ObjectIcons.Param_Leader_24x24
-      End Get
-    End Property
+        Protected Overrides Function Prompt_Plural(ByRef values As System.Collections.Generic.List(Of GH_Leader)) As GH_GetterResult
+            values = Getters.GH_LeaderGetter.GetLeaders()
+            ' A null or empty pick counts as a cancel, so picking zero leaders never reports
+            ' success.
+            Return If(values Is Nothing OrElse values.Count = 0, GH_GetterResult.cancel, GH_GetterResult.success)
+        End Function
 
-    Protected Friend Overrides Function HtmlHelp_Source() As String
-      Dim helper = New GUI.HTML.GH_HtmlFormatter(Me) With
-        {
-        .Title = "Leader parameter",
-        .Description = "Represents a collection of leaders.",
-        .ContactURI = "https://forum.example/"
-        }
+        Protected Overrides Function Prompt_Singular(ByRef value As GH_Leader) As GH_GetterResult
+            value = Getters.GH_LeaderGetter.GetLeader()
+            ' A null result from the getter means the pick was aborted.
+            Return If(value Is Nothing, GH_GetterResult.cancel, GH_GetterResult.success)
+        End Function
 
-      Return helper.HtmlFormat()
-    End Function
+        ''' <summary>
+        ''' This override is left empty, so no collection-management entries are added to this
+        ''' parameter's menu.
+        ''' </summary>
+        Protected Overrides Sub Menu_AppendManageCollection(ByVal menu As ToolStripDropDown)
+        End Sub
 
-#Region "Leader Preview"
-    Public Property Hidden() As Boolean
-      Get
-        Return _hidden
-      End Get
-      Set(ByVal Value As Boolean)
-        _hidden = Value
-      End Set
-    End Property
+        Protected Overrides Function PreferredCast(ByVal data As Object) As GH_Leader
+            If TypeOf data Is Leader Then
+                Return New GH_Leader(CType(data, Rhino.Geometry.Leader))
+            End If
 
-    Public ReadOnly Property IsPreviewCapable() As Boolean
-      Get
-        Return True
-      End Get
-    End Property
+            Return Nothing
+        End Function
 
-    Public ReadOnly Property ClippingBox() As BoundingBox
-      Get
-        Return Preview_ComputeClippingBox()
-      End Get
-    End Property
+        Public Overrides ReadOnly Property Exposure() As GH_Exposure
+            Get
+                ' The tier flag chooses the toolbar row, and dropdown keeps the icon in the
+                ' panel's dropdown.
+                Return GH_Exposure.quarternary Or GH_Exposure.dropdown
+            End Get
+        End Property
 
-    ''' <summary>
-    ''' Leaders preview as wires only, so this stays empty.
-    ''' </summary>
-    Public Sub DrawViewportMeshes(ByVal args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportMeshes
-    End Sub
+        Protected Overrides ReadOnly Property Icon() As Bitmap
+            Get
+                Return My.Resources.Res_ObjectIcons.Param_Leader_24x24
+            End Get
+        End Property
 
-    Public Sub DrawViewportWires(ByVal args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportWires
-      ' The same wire drawing runs in Wireframe and Shaded mode. Other modes draw nothing.
-      Select Case args.Document.PreviewMode
-        Case GH_PreviewMode.Wireframe
-          Preview_DrawWires(args)
-        Case GH_PreviewMode.Shaded
-          Preview_DrawWires(args)
-      End Select
-    End Sub
 
-#End Region
+        Protected Friend Overrides Function HtmlHelp_Source() As String
+            Dim html As New GH_HtmlFormatter(Me)
+            html.Title = "Leader parameter"
+            html.Description = "Represents a collection of leaders."
+            html.ContactURI = "https://forum.example/"
+            Return html.HtmlFormat
+        End Function
 
-    Public ReadOnly Property IsBakeCapable As Boolean
-      Get
-        ' Baking is offered only when the parameter holds data.
-        Return Not m_data.IsEmpty
-      End Get
-    End Property
+        Public Overloads Overrides Function Read(reader As GH_IO.Serialization.GH_IReader) As Boolean
+            Return MyBase.Read(reader)
+        End Function
 
-    Public Overloads Sub BakeGeometry(doc As RhinoDoc, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
-      ' Forwards with Nothing as the attributes.
-      BakeGeometry(doc, Nothing, obj_ids)
-    End Sub
+        Public Property Hidden() As Boolean Implements IGH_PreviewObject.Hidden
+            Get
+                Return _hidden
+            End Get
+            Set(Value As Boolean)
+                _hidden = Value
+            End Set
+        End Property
 
-    Public Overloads Sub BakeGeometry(doc As RhinoDoc, att As ObjectAttributes, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
-      ' The baker is tied to the owning document and bakes every item in m_data. Its IDs are
-      ' appended to obj_ids without clearing it.
-      Dim baker As New GH_BakeUtility(OnPingDocument())
-      baker.BakeObjects(m_data, att, doc)
-      obj_ids.AddRange(baker.BakedIds)
-    End Sub
+        Public ReadOnly Property IsPreviewCapable() As Boolean Implements IGH_PreviewObject.IsPreviewCapable
+            Get
+                Return True
+            End Get
+        End Property
 
-  End Class
+        Public ReadOnly Property ClippingBox() As BoundingBox Implements IGH_PreviewObject.ClippingBox
+            Get
+                Return Preview_ComputeClippingBox()
+            End Get
+        End Property
+
+        Public Sub DrawViewportMeshes(args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportMeshes
+        End Sub
+
+        Public Sub DrawViewportWires(args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportWires
+            ' Only Wireframe and Shaded modes draw. Meshes are never drawn for this type.
+            Select Case args.Document.PreviewMode
+                Case GH_PreviewMode.Wireframe, GH_PreviewMode.Shaded
+                    Preview_DrawWires(args)
+            End Select
+        End Sub
+
+        Public ReadOnly Property IsBakeCapable() As Boolean Implements IGH_BakeAwareObject.IsBakeCapable
+            Get
+                ' Bake is offered only when the stored tree holds data.
+                Return Not m_data.IsEmpty
+            End Get
+        End Property
+
+        Public Sub BakeGeometry(doc As Rhino.RhinoDoc, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
+            BakeGeometry(doc, Nothing, obj_ids)
+        End Sub
+
+        Public Sub BakeGeometry(doc As Rhino.RhinoDoc, att As Rhino.DocObjects.ObjectAttributes, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
+            ' With no tree there is nothing to bake, and obj_ids is left unchanged.
+            If m_data Is Nothing Then Return
+
+            ' Mode 1: There's no need to flatten the tree.
+            For Each o As GH_Leader In m_data
+                ' Every item of every branch is visited as a GH_Leader. Null slots are skipped.
+                If o Is Nothing Then Continue For
+
+                Dim id As Guid = Guid.Empty
+
+                ' Only a successful bake adds its id. For example, three leaders with one failed
+                ' bake add two ids.
+                If o.BakeGeometry(doc, att, id) Then
+                    obj_ids.Add(id)
+                End If
+            Next
+        End Sub
+
+    End Class
+
 End Namespace

@@ -1,152 +1,217 @@
-Imports Grasshopper.Kernel.Types
-Imports Grasshopper.Kernel
-Imports Grasshopper.Getters
+Imports System.Drawing
+Imports System.Windows.Forms
+
+Imports Grasshopper.GUI.Canvas
 Imports Rhino
-Imports Rhino.Geometry
+Imports Rhino.Display
 Imports Rhino.DocObjects
+Imports Rhino.Geometry
+
+Imports Grasshopper.Kernel
+Imports Grasshopper.Kernel.Types
+Imports GH_IO.Serialization
 
 Namespace Grasshopper.Kernel.Parameters
   ''' <summary>
-  ''' Parameter that holds Light geometry.
+  ''' Represents a Param_Light parameter.
   ''' </summary>
   Public Class Param_Light
     Inherits GH_PersistentGeometryParam(Of GH_Light)
-    Implements IGH_PreviewObject, IGH_BakeAwareObject
+    Implements IGH_PreviewObject
+    Implements IGH_BakeAwareObject
+
 
     ''' <summary>
-    ''' Initializes a new instance of the Param_Light class.
+    ''' Blank light wrapper the base class fills in, for example when reading stored values.
     ''' </summary>
-    Public Sub New()
-      MyBase.New(New GH_InstanceDescription("Light", "Light", "Contains a collection of lights", "Params", "Geometry"))
-      ' Preview starts on for a new light parameter.
-      _hidden = False
-    End Sub
-
-
-#Region "Boilerplate component based methods"
     Protected Overrides Function InstantiateT() As GH_Light
       Return New GH_Light()
     End Function
 
+    ''' <summary>
+    ''' Returning Nothing sends incoming data through the generic casting path.
+    ''' </summary>
     Protected Overrides Function PreferredCast(data As Object) As GH_Light
-      ' Only a Light is wrapped here. Returning Nothing leaves other inputs to the base class's
-      ' general casting.
-      If TypeOf data Is Light Then
-        Return New GH_Light(DirectCast(data, Light))
-      End If
       Return Nothing
     End Function
 
     Protected Overrides Function Prompt_Singular(ByRef value As GH_Light) As GH_GetterResult
-      value = GH_LightGetter.GetLight()
-      ' A Nothing from the getter, as after an aborted pick, becomes cancel.
-      Return If(value Is Nothing, GH_GetterResult.cancel, GH_GetterResult.success)
+      Dim go As New Rhino.Input.Custom.GetObject()
+      go.SetCommandPrompt("Select light")
+      ' The filter admits only light objects, the type the cast below targets.
+      go.GeometryFilter = Rhino.DocObjects.ObjectType.Light
+      ' Objects selected before the prompt are ignored, so the user picks anew.
+      go.DisablePreSelect()
+      go.SubObjectSelect = False
+
+      ' Escape, an empty pick or any other result is reported as cancel.
+      If go.Get() <> Input.GetResult.Object Then Return GH_GetterResult.cancel
+
+      value = New GH_Light(TryCast(go.[Object](0).Geometry(), Light))
+
+      Return GH_GetterResult.success
     End Function
 
-    Protected Overrides Function Prompt_Plural(ByRef values As List(Of GH_Light)) As GH_GetterResult
-      values = GH_LightGetter.GetLights()
-      ' Picking no lights is treated as cancel, not as success with an empty list.
-      Return If(values Is Nothing OrElse values.Count = 0, GH_GetterResult.cancel, GH_GetterResult.success)
+    Protected Overrides Function Prompt_Plural(ByRef values As System.Collections.Generic.List(Of GH_Light)) As GH_GetterResult
+      Dim go As New Rhino.Input.Custom.GetObject()
+      go.SetCommandPrompt("Select lights")
+      go.GeometryFilter = Rhino.DocObjects.ObjectType.Light
+      ' Clicking a grouped light brings in the whole group.
+      go.GroupSelect = True
+      go.SubObjectSelect = False
+      go.DisablePreSelect()
+
+      ' At least one light and no upper limit, since a maximum of 0 means unbounded.
+      If go.GetMultiple(1, 0) <> Input.GetResult.Object Then Return GH_GetterResult.cancel
+
+      ' One wrapper per picked object, in the order Objects returns them.
+      values.AddRange(go.Objects().Select(Function(objRef) New GH_Light(TryCast(objRef.Geometry(), Light))))
+
+      Return GH_GetterResult.success
     End Function
-#End Region
+
+    Public Sub New()
+      MyBase.New(New GH_InstanceDescription("Light", "Light", "Contains a collection of lights", "Params", "Geometry"))
+    End Sub
 
     ''' <summary>
-    ''' Overridden with an empty body, so this parameter's context menu gets no entry for managing
-    ''' the persistent collection.
+    ''' Base items come first; the gradient entries are appended after them.
     ''' </summary>
-    Protected Overrides Sub Menu_AppendManageCollection(ByVal menu As ToolStripDropDown)
-      ' Prevent Manage Lights Collection
+    Protected Overrides Sub Menu_AppendManageCollection(menu As ToolStripDropDown)
+      MyBase.Menu_AppendManageCollection(menu)
+
+      ' Choosing a gradient in this menu calls CreateAttributesAndBake with it.
+      Grasshopper.GUI.Gradient.GH_GradientControl.Append_GradientMenu(menu, New Action(Of Grasshopper.GUI.Gradient.GH_Gradient)(AddressOf CreateAttributesAndBake))
+    End Sub
+
+    Private Sub CreateAttributesAndBake(grad As Grasshopper.GUI.Gradient.GH_Gradient)
+      Dim lights As New List(Of Light)()
+      ' Only persistent data is recoloured; values arriving through wires are not part of this
+      ' list.
+      For Each light As GH_Light In PersistentData
+        lights.Add(light.Value)
+      Next
+
+      Dim count = lights.Count
+      ' An empty collection raises a runtime error and leaves every colour unchanged.
+      If count < 1 Then
+        AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "No lights are selected")
+        Return
+      End If
+
+      Dim t As Double = 0
+      ' Spreads t evenly from 0 to 1 across the lights: 5 lights give dt 0.25 and t = 0, 0.25,
+      ' 0.5, 0.75, 1.
+      Dim dt As Double = 1.0 / (count - 1)
+      For Each light As Light In lights
+        ' The same sampled colour is used for the diffuse, specular and ambient channels.
+        Dim col = grad.ColourAt(t)
+        light.Diffuse = col
+        light.Specular = col
+        light.Ambient = col
+        t += dt
+      Next
+      ' Recomputes the solution so the new colours reach previews and downstream objects.
+      ExpireSolution(True)
     End Sub
 
     Public Overrides ReadOnly Property ComponentGuid() As Guid
       Get
-        ' This GUID identifies the parameter type in saved documents. Changing it breaks loading
-        ' of existing files.
-        Return New Guid("{20c109e7-c39d-46df-a29e-f0a8c661e6e5}")
+        ' Saved files use this id to recreate the parameter, so it must stay fixed.
+        Return New Guid("{8b7fc1e5-fbab-44e0-99e5-48e9804a1a80}")
       End Get
     End Property
+
     Public Overrides ReadOnly Property Exposure() As GH_Exposure
       Get
-        ' Shares the panel section used by block instances, inside a dropdown.
-        Return GH_Exposure.septenary Or GH_Exposure.dropdown
-      End Get
-    End Property
-    Protected Overrides ReadOnly Property Icon As Bitmap
-      Get
-        Return My.Resources.Res_ObjectIcons.Param_Light_24x24
+        ' Bit flags: secondary ribbon section, marked obscure.
+        Return GH_Exposure.secondary Or GH_Exposure.obscure
       End Get
     End Property
 
+    Protected Overrides ReadOnly Property Icon() As Bitmap
+      Get
+        Return My.Resources.icon_par_light
+      End Get
+    End Property
 
     Protected Friend Overrides Function HtmlHelp_Source() As String
-      Dim helper = New GUI.HTML.GH_HtmlFormatter(Me) With
-        {
-        .Title = "Light parameter",
-        .Description = "Represents a collection of Lights.",
-        .ContactURI = "https://forum.example/"
-        }
-
-      Return helper.HtmlFormat()
+      Return "<p>Here we go again!</p>"
     End Function
 
-#Region "Light Preview"
-    Public Property Hidden() As Boolean
-      Get
-        Return _hidden
-      End Get
-      Set(ByVal Value As Boolean)
-        _hidden = Value
-      End Set
-    End Property
+#Region "IGH_PreviewObject Members"
+    ''' <summary>
+    ''' Determines whether the preview of this object is hidden.
+    ''' </summary>
+    Public Property Hidden() As Boolean Implements IGH_PreviewObject.Hidden
 
-    Public ReadOnly Property IsPreviewCapable() As Boolean
+    ''' <summary>
+    ''' Determines whether this object is previewed.
+    ''' </summary>
+    Public ReadOnly Property IsPreviewCapable() As Boolean Implements IGH_PreviewObject.IsPreviewCapable
       Get
+        ' Always previewable; Hidden alone decides whether anything is drawn.
         Return True
       End Get
     End Property
 
-    Public ReadOnly Property ClippingBox() As BoundingBox
+    ''' <summary>
+    ''' Clipping box that wraps this Object.
+    ''' If this object is non-spatial, this property will return an invalid box.
+    ''' </summary>
+    Public ReadOnly Property ClippingBox() As BoundingBox Implements IGH_PreviewObject.ClippingBox
       Get
         Return Preview_ComputeClippingBox()
       End Get
     End Property
 
     ''' <summary>
-    ''' Lights preview as wires only.
+    ''' Render the preview meshes via Rhino's DisplayPipeline class.
     ''' </summary>
-    Public Sub DrawViewportMeshes(ByVal args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportMeshes
-    End Sub
-    Public Sub DrawViewportWires(ByVal args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportWires
-      ' Shaded mode draws the same wires as Wireframe. Other modes draw nothing.
-      Select Case args.Document.PreviewMode
-        Case GH_PreviewMode.Wireframe
-          Preview_DrawWires(args)
-        Case GH_PreviewMode.Shaded
-          Preview_DrawWires(args)
-      End Select
+    ''' <param name="args">Preview arguments for current viewport.</param>
+    Public Sub DrawViewportMeshes(args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportMeshes
+      Preview_DrawMeshes(args)
     End Sub
 
+    ''' <summary>
+    ''' Render the preview wires via Rhino's DisplayPipeline class.
+    ''' </summary>
+    ''' <param name="args">Preview arguments for current viewport.</param>
+    Public Sub DrawViewportWires(args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportWires
+      Preview_DrawWires(args)
+    End Sub
 #End Region
 
-    Public ReadOnly Property IsBakeCapable As Boolean
+#Region "IGH_BakeAwareObject members"
+    ''' <summary>
+    ''' Determines whether this component can be used during a bake operation.
+    ''' </summary>
+    Public ReadOnly Property IsBakeCapable() As Boolean Implements IGH_BakeAwareObject.IsBakeCapable
       Get
-        ' An empty parameter reports that it cannot be baked.
-        Return Not m_data.IsEmpty
+        ' Bake is offered only when computed data exists.
+        Return Not VolatileData.IsEmpty
       End Get
     End Property
 
-    Public Overloads Sub BakeGeometry(doc As RhinoDoc, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
-      ' Passes Nothing as the attributes to the full overload.
+    ''' <summary>
+    ''' Bake this geometry into a Rhino document using default attributes.
+    ''' </summary>
+    ''' <param name="doc">Document to bake into.</param>
+    ''' <param name="obj_ids">List of identifiers of created objects.</param>
+    Public Sub BakeGeometry(doc As RhinoDoc, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
       BakeGeometry(doc, Nothing, obj_ids)
     End Sub
 
-    Public Overloads Sub BakeGeometry(doc As RhinoDoc, att As ObjectAttributes, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
-      ' The baker is bound to the owning document. IDs of the baked lights are appended to
-      ' obj_ids, which is not cleared first.
-      Dim baker As New GH_BakeUtility(OnPingDocument())
-      baker.BakeObjects(m_data, att, doc)
-      obj_ids.AddRange(baker.BakedIds)
+    ''' <summary>
+    ''' Bake this geometry into a Rhino document using the specified Object Attributes.
+    ''' </summary>
+    ''' <param name="doc">Document to bake into.</param>
+    ''' <param name="att">Attributes to bake with.</param>
+    ''' <param name="obj_ids">List of identifiers of created objects.</param>
+    Public Sub BakeGeometry(doc As RhinoDoc, att As ObjectAttributes, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
+
     End Sub
+#End Region
 
   End Class
 End Namespace

@@ -1,141 +1,178 @@
-Imports Grasshopper.Kernel.Types
+Imports Grasshopper.GUI
+Imports Grasshopper.GUI.Base
+Imports Grasshopper.GUI.Canvas
+Imports Grasshopper.GUI.HTML
 Imports Grasshopper.Kernel
-Imports Grasshopper.Getters
-Imports Rhino
+Imports Grasshopper.Kernel.Data
+Imports Grasshopper.Kernel.Types
+
 Imports Rhino.Geometry
 Imports Rhino.DocObjects
 
+
 Namespace Grasshopper.Kernel.Parameters
-  ''' <summary>
-  ''' Parameter that holds LinearDimension geometry.
-  ''' </summary>
-  Public Class Param_LinearDimension
-    Inherits GH_PersistentGeometryParam(Of GH_LinearDimension)
-    Implements IGH_PreviewObject, IGH_BakeAwareObject
-
     ''' <summary>
-    ''' Initializes a new instance of the Param_LinearDimension class.
+    ''' Parameter that holds linear dimensions in a data tree. Users can pick them from the model,
+    ''' preview them as wires and bake them back.
     ''' </summary>
-    Public Sub New()
-      MyBase.New(New GH_InstanceDescription("Linear Dimension", "Linear Dimension", "Contains a collection of linear dimensions", "Params", "Geometry"))
-      ' Preview starts on, so dimensions are drawn until the user hides them.
-      _hidden = False
-    End Sub
+    Public Class Param_LinearDimension
+        Inherits GH_PersistentGeometryParam(Of GH_LinearDimension)
+        Implements IGH_PreviewObject, IGH_BakeAwareObject
 
-#Region "Boilerplate component based methods"
-    Protected Overrides Function InstantiateT() As GH_LinearDimension
-      Return New GH_LinearDimension()
-    End Function
 
-    Protected Overrides Function PreferredCast(data As Object) As GH_LinearDimension
-      ' Only a LinearDimension is wrapped directly. Any other input returns Nothing and falls to
-      ' the base class's general casting.
-      If TypeOf data Is LinearDimension Then
-        Return New GH_LinearDimension(DirectCast(data, LinearDimension))
-      End If
-      Return Nothing
-    End Function
+        ''' <summary>
+        ''' Initializes a new instance of the Param_LinearDimension class.
+        ''' </summary>
+        Public Sub New()
+            ' Name and nickname are the same. The last two arguments place the parameter in the
+            ' Params tab, Geometry group.
+            MyBase.New(New GH_InstanceDescription("Linear Dimension", "Linear Dimension", "Contains a collection of linear dimensions", "Params", "Geometry"))
+        End Sub
 
-    Protected Overrides Function Prompt_Singular(ByRef value As GH_LinearDimension) As GH_GetterResult
-      value = GH_LinearDimensionGetter.GetLinearDimension()
-      ' A Nothing from the getter, as when the pick is aborted, is reported as cancel.
-      Return If(value Is Nothing, GH_GetterResult.cancel, GH_GetterResult.success)
-    End Function
+        Protected Overrides Function InstantiateT() As GH_LinearDimension
+            Return New GH_LinearDimension()
+        End Function
 
-    Protected Overrides Function Prompt_Plural(ByRef values As List(Of GH_LinearDimension)) As GH_GetterResult
-      values = GH_LinearDimensionGetter.GetLinearDimensions()
-      ' An empty pick is also cancel, so success always carries at least one dimension.
-      Return If(values Is Nothing OrElse values.Count = 0, GH_GetterResult.cancel, GH_GetterResult.success)
-    End Function
+#Region "preview"
+        ''' <summary>
+        ''' Preview starts visible, and only the Hidden property changes this flag.
+        ''' </summary>
+        Private _hidden As Boolean = False
+
+        Public Overrides ReadOnly Property ComponentGuid() As System.Guid
+            Get
+                ' This id identifies the parameter type in saved definitions. Changing it stops
+                ' existing files from resolving to this class.
+                Return New Guid("{ba477838-8571-4bfe-8e3c-cd71bd946d7d}")
+            End Get
+        End Property
 #End Region
 
-    Public Overrides ReadOnly Property ComponentGuid() As Guid
-      Get
-        ' Saved documents find this parameter type by this GUID, so it must not change.
-        Return New Guid("{ba477838-8571-4bfe-8e3c-cd71bd946d7d}")
-      End Get
-    End Property
-    Public Overrides ReadOnly Property Exposure() As GH_Exposure
-      Get
-        ' Panel section and dropdown placement, combined with Or.
-        Return GH_Exposure.quarternary Or GH_Exposure.dropdown
-      End Get
-    End Property
-    Protected Overrides ReadOnly Property Icon As Bitmap
-      Get
-        Return My.Resources.Res_ObjectIcons.Param_Dimension_24x24
-      End Get
-    End Property
+        Protected Overrides Function Prompt_Plural(ByRef values As System.Collections.Generic.List(Of GH_LinearDimension)) As GH_GetterResult
+            values = Getters.GH_LinearDimensionGetter.GetLinearDimensions()
+            ' A null or empty pick counts as a cancel, so picking zero dimensions never reports
+            ' success.
+            Return If(values Is Nothing OrElse values.Count = 0, GH_GetterResult.cancel, GH_GetterResult.success)
+        End Function
 
-    Protected Friend Overrides Function HtmlHelp_Source() As String
-      Dim helper = New GUI.HTML.GH_HtmlFormatter(Me) With
-        {
-        .Title = "Linear dimension parameter",
-        .Description = "Represents a collection of linear dimensions.",
-        .ContactURI = "https://forum.example/"
-        }
+        Protected Overrides Function Prompt_Singular(ByRef value As GH_LinearDimension) As GH_GetterResult
+            value = Getters.GH_LinearDimensionGetter.GetLinearDimension()
+            ' A null result from the getter means the pick was aborted.
+            Return If(value Is Nothing, GH_GetterResult.cancel, GH_GetterResult.success)
+        End Function
 
-      Return helper.HtmlFormat()
-    End Function
+        ''' <summary>
+        ''' This override is left empty, so no collection-management entries are added to this
+        ''' parameter's menu.
+        ''' </summary>
+        Protected Overrides Sub Menu_AppendManageCollection(ByVal menu As ToolStripDropDown)
+        End Sub
 
-#Region "LinearDimension Preview"
-    Public Property Hidden() As Boolean
-      Get
-        Return _hidden
-      End Get
-      Set(ByVal Value As Boolean)
-        _hidden = Value
-      End Set
-    End Property
+        Protected Overrides Function PreferredCast(ByVal data As Object) As GH_LinearDimension
+            If TypeOf data Is LinearDimension Then
+                Return New GH_LinearDimension(CType(data, Rhino.Geometry.LinearDimension))
+            End If
 
-    Public ReadOnly Property IsPreviewCapable() As Boolean
-      Get
-        Return True
-      End Get
-    End Property
+            Return Nothing
+        End Function
 
-    Public ReadOnly Property ClippingBox() As BoundingBox
-      Get
-        Return Preview_ComputeClippingBox()
-      End Get
-    End Property
+        Public Overrides ReadOnly Property Exposure() As GH_Exposure
+            Get
+                ' The tier flag chooses the toolbar row, and dropdown keeps the icon in the
+                ' panel's dropdown.
+                Return GH_Exposure.quarternary Or GH_Exposure.dropdown
+            End Get
+        End Property
 
-    ''' <summary>
-    ''' Linear dimensions preview as wires only, so no meshes are drawn.
-    ''' </summary>
-    Public Sub DrawViewportMeshes(ByVal args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportMeshes
-    End Sub
+        Protected Overrides ReadOnly Property Icon() As Bitmap
+            Get
+                Return My.Resources.Res_ObjectIcons.Param_Dimension_24x24
+            End Get
+        End Property
 
-    Public Sub DrawViewportWires(ByVal args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportWires
-      ' Wires are drawn in Wireframe and in Shaded mode alike. Any other mode draws nothing.
-      Select Case args.Document.PreviewMode
-        Case GH_PreviewMode.Wireframe
-          Preview_DrawWires(args)
-        Case GH_PreviewMode.Shaded
-          Preview_DrawWires(args)
-      End Select
-    End Sub
 
-#End Region
+        Protected Friend Overrides Function HtmlHelp_Source() As String
+            Dim html As New GH_HtmlFormatter(Me)
+            html.Title = "Linear dimension parameter"
+            html.Description = "Represents a collection of linear dimensions."
+            html.ContactURI = "https://forum.example/"
+            Return html.HtmlFormat
+        End Function
 
-    Public ReadOnly Property IsBakeCapable As Boolean
-      Get
-        ' Baking is offered only when there is data.
-        Return Not m_data.IsEmpty
-      End Get
-    End Property
+        Public Overloads Overrides Function Read(reader As GH_IO.Serialization.GH_IReader) As Boolean
+            Return MyBase.Read(reader)
+        End Function
 
-    Public Overloads Sub BakeGeometry(doc As RhinoDoc, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
-      ' Delegates to the full overload with Nothing as the attributes.
-      BakeGeometry(doc, Nothing, obj_ids)
-    End Sub
+        Public Property Hidden() As Boolean Implements IGH_PreviewObject.Hidden
+            Get
+                Return _hidden
+            End Get
+            Set(Value As Boolean)
+                _hidden = Value
+            End Set
+        End Property
 
-    Public Overloads Sub BakeGeometry(doc As RhinoDoc, att As ObjectAttributes, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
-      ' The baker uses the document that owns this parameter and bakes all of m_data. Its IDs are
-      ' appended to obj_ids without clearing it.
-      Dim baker As New GH_BakeUtility(OnPingDocument())
-      baker.BakeObjects(m_data, att, doc)
-      obj_ids.AddRange(baker.BakedIds)
-    End Sub
-  End Class
+        Public ReadOnly Property IsPreviewCapable() As Boolean Implements IGH_PreviewObject.IsPreviewCapable
+            Get
+                Return True
+            End Get
+        End Property
+
+        Public ReadOnly Property ClippingBox() As BoundingBox Implements IGH_PreviewObject.ClippingBox
+            Get
+                ' The box is computed from the stored data, so previews are not clipped away.
+                Return Preview_ComputeClippingBox()
+            End Get
+        End Property
+
+        Public Sub DrawViewportMeshes(args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportMeshes
+        End Sub
+
+        Public Sub DrawViewportWires(args As IGH_PreviewArgs) Implements IGH_PreviewObject.DrawViewportWires
+            ' Only Wireframe and Shaded modes draw; any other preview mode draws nothing. Meshes
+            ' are never drawn for this type.
+            Select Case args.Document.PreviewMode
+                Case GH_PreviewMode.Wireframe, GH_PreviewMode.Shaded
+                    Preview_DrawWires(args)
+            End Select
+        End Sub
+
+        Public ReadOnly Property IsBakeCapable() As Boolean Implements IGH_BakeAwareObject.IsBakeCapable
+            Get
+                ' Bake is offered only when the stored tree holds data.
+                Return Not m_data.IsEmpty
+            End Get
+        End Property
+
+        Public Sub BakeGeometry(doc As Rhino.RhinoDoc, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
+            ' Passing Nothing as the attributes leaves the choice of attributes to each item's
+            ' bake.
+            BakeGeometry(doc, Nothing, obj_ids)
+        End Sub
+
+        Public Sub BakeGeometry(doc As Rhino.RhinoDoc, att As Rhino.DocObjects.ObjectAttributes, obj_ids As List(Of Guid)) Implements IGH_BakeAwareObject.BakeGeometry
+            If m_data Is Nothing Then Return
+
+            Dim count As Integer = 0
+            ' Mode 1: There's no need to flatten the tree.
+            For Each o As Object In m_data
+                ' Iterating m_data visits every item of every branch. Null slots are skipped, so
+                ' they produce no bake.
+                If o Is Nothing Then Continue For
+
+                Dim nativeObject As GH_LinearDimension = CType(o, GH_LinearDimension)
+                Dim id As Guid = Guid.Empty
+
+                If nativeObject IsNot Nothing Then
+                    ' The id starts as Guid.Empty and receives the new object's id through the
+                    ' ByRef argument.
+                    nativeObject.BakeGeometry(doc, att, id)
+                    obj_ids.Add(id)
+                    count = count + 1
+                End If
+            Next
+        End Sub
+
+    End Class
+
 End Namespace

@@ -1,8 +1,11 @@
+Imports Grasshopper.Kernel
 Imports Grasshopper.Kernel.Types
-Imports Rhino.Geometry
+Imports System.Windows.Forms
 
 Namespace Grasshopper.Kernel.Parameters
-
+  ''' <summary>
+  ''' Meshing settings parameter class
+  ''' </summary>
   <ParameterAutocomplete(GH_ParameterSide.Input, "{1B0EE096-CC76-4847-8941-04A9E256DE76}")>
   <ParameterAutocomplete(GH_ParameterSide.Input, "{255CA3E9-2C1E-443a-A404-E76B5C63F4CB}")>
   <ParameterAutocomplete(GH_ParameterSide.Input, "{852629fd-531d-43a5-87c3-7fa5a3c4dd6b}")>
@@ -10,95 +13,97 @@ Namespace Grasshopper.Kernel.Parameters
   Public Class Param_MeshParameters
     Inherits GH_PersistentParam(Of GH_MeshingParameters)
 
-#Region "Constructor"
+#Region "Constructors"
 
+    ''' <summary>
+    ''' Initializes a new instance of the Param_MeshParameters class
+    ''' </summary>
     Public Sub New()
       MyBase.New(New GH_InstanceDescription("Mesher Settings", "Mesh", "Represents a list of Meshing settings.", "Params", "Geometry"))
     End Sub
 
 #End Region
 
+    ''' <summary>
+    ''' Enabled the hidden exposure flag to remove from toolbars.
+    ''' </summary>
     Public Overrides ReadOnly Property Exposure As GH_Exposure
       Get
         Return GH_Exposure.hidden
       End Get
     End Property
 
-    Protected Overrides ReadOnly Property Icon As System.Drawing.Bitmap
+    Protected Overrides ReadOnly Property Icon As Bitmap
       Get
         Return My.Resources.Res_ObjectIcons.Param_MeshSettings_24x24
       End Get
     End Property
-
     Public Overrides ReadOnly Property ComponentGuid As Guid
       Get
         Return New Guid("{C3407FDA-B505-4686-9165-38FE7A9274CF}")
       End Get
     End Property
-
     Protected Overrides Function Prompt_Singular(ByRef value As GH_MeshingParameters) As GH_GetterResult
 
-      Dim meshParameters As GH_MeshingParameters = value
+      Dim meshparams As GH_MeshingParameters = value
 
-      ' A null value starts from the fast render mesh settings.
-      If meshParameters Is Nothing Then
-        meshParameters = New GH_MeshingParameters(MeshingParameters.FastRenderMesh)
+      ' A null value starts from the FastRenderMesh defaults.
+      If meshparams Is Nothing Then
+
+        meshparams = New GH_MeshingParameters(Rhino.Geometry.MeshingParameters.FastRenderMesh)
+
       End If
 
-      ' Duplicate underlying meshing parameters.
-      meshParameters = meshParameters.DuplicateMesherSettings
+      ' Every path into the dialog starts from DuplicateMesherSettings, and value is replaced only
+      ' on OK, so Cancel leaves the caller's object as it was.
+      meshparams = meshparams.DuplicateMesherSettings
+      Dim current_dialog As New GUI.GH_MeshingParameterDialog
+      ' Nothing is read back from the dialog after it closes, so the edits reach the caller only
+      ' through this shared Value object.
+      current_dialog.MeshingParameters.Parameters = meshparams.Value
+      GUI.GH_WindowsFormUtil.CenterFormOnCursor(current_dialog, True)
 
-      Dim dlg As New Grasshopper.GUI.GH_MeshingParameterDialog
-      dlg.MeshingParameters.Parameters = meshParameters.Value
-      GUI.GH_WindowsFormUtil.CenterFormOnCursor(dlg, True)
+      Dim result As DialogResult = EtoExtensions.ShowDialog(current_dialog, Instances.DocumentEditor)
 
-      ' Only OK stores the edited copy; on cancel, value is left as it was passed in.
-      If (dlg.ShowDialog(Instances.DocumentEditor) = Windows.Forms.DialogResult.OK) Then
-        value = meshParameters
+      If result = DialogResult.OK Then
+        value = meshparams
         Return GH_GetterResult.success
-      Else
-        Return GH_GetterResult.cancel
+      Else : Return GH_GetterResult.cancel
       End If
+
     End Function
 
     Protected Overrides Function Prompt_Plural(ByRef values As List(Of GH_MeshingParameters)) As GH_GetterResult
-      ' Lists of settings cannot be entered, so the plural prompt always cancels.
+      ' Prompting for several values always cancels.
       Return GH_GetterResult.cancel
     End Function
 
-    Protected Overrides Sub Menu_AppendPromptOne(ByVal menu As Windows.Forms.ToolStripDropDown)
+    Protected Overrides Sub Menu_AppendPromptOne(menu As ToolStripDropDown)
+
       Menu_AppendItem(menu, "Set Mesh Options", AddressOf Menu_SetSingleClicked)
     End Sub
+    Protected Overrides Sub Menu_AppendPromptMore(menu As ToolStripDropDown)
 
-    ''' <summary>
-    ''' Left empty so the menu offers no item for setting several values.
-    ''' </summary>
-    Protected Overrides Sub Menu_AppendPromptMore(ByVal menu As Windows.Forms.ToolStripDropDown)
-      ' Override base class.
     End Sub
-
     Private Sub Menu_SetSingleClicked(ByVal sender As Object, ByVal e As EventArgs)
+      Dim meshparam As GH_MeshingParameters
+      ' Only a single stored item is edited. With zero or several items, editing starts from a new
+      ' instance, and success replaces them all.
+      If PersistentDataCount = 1 Then
 
-      Dim mp As GH_MeshingParameters
-
-      ' Only a single stored item is edited. With zero or several items, editing starts from new
-      ' default settings, which are not null, so the fast render fallback in Prompt_Singular does
-      ' not apply.
-      If (PersistentDataCount = 1) Then
-        mp = PersistentData.DataItem(0)
+        meshparam = PersistentData.DataItem(0)
       Else
-        mp = New GH_MeshingParameters()
+
+        meshparam = New GH_MeshingParameters
       End If
 
-      If (Prompt_Singular(mp) = GH_GetterResult.success) Then
-        ' Clearing first leaves exactly one stored item, and ExpireSolution(True) then
-        ' recalculates with it.
-        PersistentData.Clear()
-        PersistentData.Append(mp)
+
+      If Me.Prompt_Singular(meshparam) = GH_GetterResult.success Then
+        ' Clearing before appending leaves exactly one persistent item.
+        Me.PersistentData.Clear()
+        Me.PersistentData.Append(meshparam)
         ExpireSolution(True)
       End If
     End Sub
-
   End Class
-
 End Namespace

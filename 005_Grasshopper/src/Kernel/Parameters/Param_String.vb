@@ -1,12 +1,10 @@
 Imports Grasshopper.GUI
-Imports Grasshopper.GUI.Canvas
-Imports Grasshopper.GUI.HTML
 Imports Grasshopper.Kernel.Types
 
 Namespace Grasshopper.Kernel.Parameters
 
   ''' <summary>
-  ''' Provides a Parameter Type for Grasshopper Strings.
+  ''' Represents an GH_String parameter.
   ''' </summary>
   Public Class Param_String
     Inherits GH_PersistentParam(Of GH_String)
@@ -15,27 +13,35 @@ Namespace Grasshopper.Kernel.Parameters
       MyBase.New(New GH_InstanceDescription("Text", "Txt", "Contains a collection of text fragments", "Params", "Primitive"))
     End Sub
 
+#Region " Custom UI "
+
     Protected Overrides Function InstantiateT() As GH_String
       Return New GH_String()
     End Function
 
     ''' <summary>
-    ''' Only a System.String is taken directly. Any other input returns Nothing and is left to the
-    ''' base conversion.
+    ''' Only String is taken directly; any other input returns Nothing.
     ''' </summary>
-    Protected Overrides Function PreferredCast(data As Object) As GH_String
+    Protected Overrides Function PreferredCast(ByVal data As Object) As GH_String
       If TypeOf (data) Is String Then Return New GH_String(DirectCast(data, String))
       Return Nothing
     End Function
 
     ''' <summary>
-    ''' Both prompts cancel at once, because there is nothing to pick. Values are set through the
-    ''' menu text box instead.
+    ''' Prompt the user to create a new instance of this parameter.
     ''' </summary>
+    ''' <param name="value">New instance created by user.</param>
+    ''' <returns>Success or failure of the user interaction.</returns>
     Protected Overrides Function Prompt_Singular(ByRef value As GH_String) As GH_GetterResult
+      ' Prompting is not offered for text; it always cancels.
       Return GH_GetterResult.cancel
     End Function
 
+    ''' <summary>
+    ''' Prompt the user to create one or more instances of this parameter.
+    ''' </summary>
+    ''' <param name="value">New instances created by user.</param>
+    ''' <returns>Success or failure of the user interaction.</returns>
     Protected Overrides Function Prompt_Plural(ByRef value As List(Of GH_String)) As GH_GetterResult
       Return GH_GetterResult.cancel
     End Function
@@ -52,41 +58,44 @@ Namespace Grasshopper.Kernel.Parameters
       End Get
     End Property
 
-    ''' <summary>
-    ''' The current value is shown only when exactly one persistent item exists. Otherwise the box
-    ''' starts empty.
-    ''' </summary>
     Protected Overrides Function Menu_CustomSingleValueItem() As ToolStripMenuItem
-      Dim str_val = ""
-      If Me.PersistentDataCount = 1 Then
-        Dim d = Me.PersistentData.FirstItem(False)
-        If d IsNot Nothing Then str_val = d.ToString()
+      Dim txt As String = ""
+      If (Me.PersistentDataCount = 1) Then
+        Dim param As GH_String = Me.PersistentData.FirstItem(False)
+        If (param IsNot Nothing) Then
+          txt = param.ToString
+        End If
       End If
-      ' Guards against ToString returning Nothing, so the text box always gets a string.
-      If str_val Is Nothing Then str_val = ""
-
-      Dim menu As New ToolStripMenuItem(String.Format("Set {0}", Me.TypeName))
-      GH_DocumentObject.Menu_AppendTextItem(menu.DropDown, str_val, AddressOf Menu_SingleStringValueKeyDown, Nothing, True, 200, True)
-      Return menu
+      ' ToString on the stored value may give Nothing, so this keeps the text box from receiving
+      ' Nothing.
+      If (txt Is Nothing) Then
+        txt = ""
+      End If
+      Dim toolstripMenuItem As New ToolStripMenuItem(String.Format("Set {0}", Me.TypeName))
+      ' No text-changed handler is passed, because any typed text is a valid string and needs no
+      ' red marking.
+      GH_DocumentObject.Menu_AppendTextItem(toolstripMenuItem.DropDown, txt, New GH_MenuTextBox.KeyDownEventHandler(AddressOf Me.Menu_SingleStringValueKeyDown), Nothing, True, 200, True)
+      Return toolstripMenuItem
     End Function
 
-    Protected Sub Menu_SingleStringValueKeyDown(sender As GH_MenuTextBox, e As Windows.Forms.KeyEventArgs)
+    Protected Sub Menu_SingleStringValueKeyDown(ByVal sender As GH_MenuTextBox, ByVal e As KeyEventArgs)
       Select Case e.KeyCode
-        Case Windows.Forms.Keys.Enter
+        Case Keys.Enter
           e.Handled = True
-          ' The persistent data is always replaced. Pressing Enter on empty text leaves the
-          ' parameter with no persistent data.
+          ' Cleared first. Enter on an empty box leaves no value rather than storing an empty
+          ' string.
           Me.PersistentData.Clear()
-          Dim add_str = sender.Text
-          If add_str.Length > 0 Then
-            Me.PersistentData.Append(New GH_String(add_str))
+          Dim text As String = sender.Text
+          If text.Length > 0 Then
+            ' Text is stored exactly as typed, with no expression rewriting or parsing.
+            Me.PersistentData.Append(New GH_String(text))
           End If
-          ' Holding Shift or Control closes the whole menu. Plain Enter keeps it open for further
-          ' edits.
-          If ((Control.ModifierKeys = Keys.Shift) OrElse (Control.ModifierKeys = Keys.Control)) Then sender.CloseEntireMenuStructure()
-          ' Expires the solution so downstream objects recompute with the new text.
+          ' Shift or Control alone closes the whole menu; plain Enter keeps it open.
+          If Control.ModifierKeys = Keys.Shift OrElse Control.ModifierKeys = Keys.Control Then
+            sender.CloseEntireMenuStructure()
+          End If
           Me.ExpireSolution(True)
-        Case Windows.Forms.Keys.Escape
+        Case Keys.Escape
           sender.CloseEntireMenuStructure()
       End Select
     End Sub
@@ -95,41 +104,38 @@ Namespace Grasshopper.Kernel.Parameters
       Return Menu_CreateMultilineTextEditItem()
     End Function
 
-#Region "UI elements"
+#End Region
 
     Protected Friend Overrides Function HtmlHelp_Source() As String
-      Dim html As New GH_HtmlFormatter(Me)
-      html.Title = "Text parameter"
-      html.Description = "Represents a collection of Text fragments. String parameters are capable of " +
-                         "storing persistent data. You can set the persistent records through the parameter menu."
-      html.ContactURI = "https://discourse.example/"
 
-      html.AddRemark("Although expressions are capable of creating String data, the String parameter does not have " +
-                     "in-build expression evaluators. If you want to compose Strings using expressions, you'll have to use the " +
-                     "Expression Components (F(x), F(x,y), F(x,y,z) etc.)",
-                     GH_HtmlFormatterPalette.Black,
-                     GH_HtmlFormatterPalette.White)
+      Dim html As New GUI.HTML.GH_HtmlFormatter(Me) With {
+           .Title = "Text parameter",
+           .Description = "Represents a collection of Text fragments. " &
+                     "String parameters are capable of storing persistent data. " &
+                     "You can set the persistent records through the parameter menu.",
+       .ContactURI = "https://support.example/"}
 
-      html.AddRemark("All Data (except null data) can be converted to Strings. Note that the conversion algorithms " +
-                     "are typically provided by the individual class definitions (both Grasshopper, Rhino, OpenNurbs " +
-                     "and DotNET classes) and may therefore behave in a useless fashion. " +
+      html.AddRemark("Although expressions are capable of creating String data, the String parameter does not have in-build expression evaluators. " &
+                     "If you want to compose Strings using expressions, you'll have to use the Expression Components (F(x), F(x,y), F(x,y,z) etc.)",
+                     GUI.HTML.GH_HtmlFormatterPalette.Black,
+                     GUI.HTML.GH_HtmlFormatterPalette.White)
+
+      html.AddRemark("All Data (except null data) can be converted to Strings. " &
+                     "Note that the conversion algorithms are typically provided by the individual class definitions (both Grasshopper, " &
+                     "Rhino, OpenNurbs and DotNET classes) and may therefore behave in a useless fashion. " &
                      "If you need to specifically compose Strings, you should consider using Expression Components.",
-                     GH_HtmlFormatterPalette.Black,
-                     GH_HtmlFormatterPalette.White)
+                     GUI.HTML.GH_HtmlFormatterPalette.Black,
+                     GUI.HTML.GH_HtmlFormatterPalette.White)
 
       Return html.HtmlFormat()
+
     End Function
-    ''' <summary>
-    ''' Gets the Guid of to use as a component.
-    ''' </summary>
-    Public Overrides ReadOnly Property ComponentGuid As Guid
+
+    Public Overrides ReadOnly Property ComponentGuid() As Guid
       Get
         Return New Guid("{3EDE854E-C753-40eb-84CB-B48008F14FD4}")
       End Get
     End Property
 
-#End Region
-
   End Class
-
 End Namespace

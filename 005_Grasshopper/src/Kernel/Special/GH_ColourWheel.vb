@@ -1,288 +1,386 @@
-Imports System.Collections.Generic
-Imports System.IO
-Imports System.Drawing
+Imports Rhino.Geometry
 
 Imports Grasshopper.GUI
 Imports Grasshopper.GUI.Canvas
 Imports Grasshopper.Kernel
+Imports Grasshopper.Kernel.Attributes
 Imports Grasshopper.Kernel.Data
 Imports Grasshopper.Kernel.Types
-Imports Grasshopper.Kernel.Special
-
-Imports Rhino.Geometry
-Imports Rhino.Display
 
 Namespace Grasshopper.Kernel.Special
-  <ParameterAutocomplete(GH_ParameterSide.Input, "{57DA07BD-ECAB-415d-9D86-AF36D7073ABC}")> _
+  ''' <summary>
+  ''' Canvas attributes for the colour wheel: a fixed 200 by 200 square centred on the pivot, with a
+  ''' circular pick region and grip dragging that expires the solution.
+  ''' </summary>
+  Public Class GH_ColourWheelAttributes
+    Inherits GH_Attributes(Of GH_ColourWheel)
+
+    Public Sub New(owner As GH_ColourWheel)
+      MyBase.New(owner)
+      m_recordUndo = False
+      Me.Pivot = PointF.Empty
+      Me.Bounds = New Rectangle(-100, -100, 200, 200)
+    End Sub
+
+    Protected Overrides Sub Layout()
+      MyBase.Layout()
+      ' Snapping the pivot to whole units keeps the drawn wheel and its bounds on integer
+      ' coordinates.
+      Me.Pivot = GH_Convert.ToPoint(Me.Pivot)
+      Me.Bounds = New RectangleF(Me.Pivot.X - 100.0F, Me.Pivot.Y - 100.0F, 200.0F, 200.0F)
+    End Sub
+
+    Public Overrides ReadOnly Property AllowMessageBalloon As Boolean
+      Get
+        Return False
+      End Get
+    End Property
+
+    Public Overrides Function RespondToMouseDown(sender As GH_Canvas, e As GH_CanvasMouseEvent) As GH_ObjectResponse
+      If (e.Button = MouseButtons.Left) Then
+        ' Only a press that the state accepts as a grip drag captures the mouse; other presses
+        ' fall through to normal selection and dragging.
+        If (Me.Owner.State.BeginGripDrag(e.CanvasLocation)) Then
+          Me.m_recordUndo = True
+          Return GH_ObjectResponse.Capture
+        End If
+      End If
+      Return MyBase.RespondToMouseDown(sender, e)
+    End Function
+
+    Public Overrides Function RespondToMouseMove(sender As GH_Canvas, e As GH_CanvasMouseEvent) As GH_ObjectResponse
+      If (Me.Owner.State.Dragging) Then
+        ' The undo event is recorded once per drag, before the first grip change, so undo restores
+        ' the wheel as it was before the drag.
+        If (Me.m_recordUndo) Then
+          Me.m_recordUndo = False
+          Me.Owner.RecordUndoEvent("Wheel Change")
+        End If
+        ' The solution is recomputed only when the drag actually changed a grip.
+        If (Me.Owner.State.ContinueGripDrag(e.CanvasLocation)) Then
+          MyBase.Owner.ExpireSolution(True)
+          Return GH_ObjectResponse.Handled
+        End If
+      End If
+      Return MyBase.RespondToMouseMove(sender, e)
+    End Function
+
+    Public Overrides Function RespondToMouseUp(sender As GH_Canvas, e As GH_CanvasMouseEvent) As GH_ObjectResponse
+      ' Releasing ends the drag and the mouse capture taken on mouse down.
+      If (Me.Owner.State.Dragging) Then
+        Me.Owner.State.EndGripDrag()
+        Return GH_ObjectResponse.Release
+      End If
+      Return MyBase.RespondToMouseUp(sender, e)
+    End Function
+
+    Public Overrides Function IsPickRegion(point As PointF) As Boolean
+      If (Not Me.Bounds.Contains(point)) Then
+        Return False
+      End If
+      ' The wheel circle is set during rendering, so hit testing uses the position from the last
+      ' draw.
+      Dim circle As Circle = Me.Owner.State.Wheel
+      Dim num As Double = circle.Center.DistanceTo(New Point3d(CDbl(point.X), CDbl(point.Y), 0))
+      ' The extra 2 units let a click just outside the rim still pick the wheel.
+      Return num < Me.Owner.State.Wheel.Radius + 2
+    End Function
+
+    Public Overrides Function IsPickRegion(box As RectangleF, method As GH_PickBox) As Boolean
+      Select Case method
+        Case GH_PickBox.Crossing
+          Dim flag = False
+          Dim circle As Circle = Me.Owner.State.Wheel
+          ' The box touches the disc when its closest point to the centre is within the radius. A
+          ' box that holds the centre gives distance 0.
+          Dim closest As PointF = GH_GraphicsUtil.BoxClosestPoint(New PointF(Convert.ToSingle(circle.Center.X), Convert.ToSingle(circle.Center.Y)), box)
+          flag = circle.Center.DistanceTo(New Point3d(CDbl(closest.X), CDbl(closest.Y), 0)) < circle.Radius + 2 ' 2 for some margin
+          Return flag
+        Case GH_PickBox.Window
+          Return MyBase.IsPickRegion(box, method)
+      End Select
+      Return False
+    End Function
+
+    Public Overrides Sub SetupTooltip(point As PointF, e As GH_TooltipDisplayEventArgs)
+      e.Title = "Colour Wheel"
+      e.Text = Me.Owner.Description
+      e.Description = "The input for the Colour Wheel consists of an integer indicating how many colours to generate in a single palette."
+      e.Icon = Me.Owner.Icon_24x24
+    End Sub
+
+    Protected Overrides Sub Render(canvas As GH_Canvas, graphics As Graphics, channel As GH_CanvasChannel)
+      Select Case channel
+        Case GH_CanvasChannel.Wires
+          Me.RenderIncomingWires(canvas.Painter, Me.Owner.Sources, Me.Owner.WireDisplay)
+        Case GH_CanvasChannel.Objects
+          If (canvas.Viewport.IsVisible(Me.Bounds, 0)) Then
+            GH_CapsuleRenderEngine.RenderInputGrip(graphics, canvas.Viewport.Zoom, Me.InputGrip, True)
+            GH_CapsuleRenderEngine.RenderOutputGrip(graphics, canvas.Viewport.Zoom, Me.OutputGrip, True)
+            ' The wheel is rebuilt here with radius 100 around the pivot, matching the bounds set
+            ' in Layout.
+            Dim circle As Circle = New Circle(New Point3d(CDbl(Me.Pivot.X), CDbl(Me.Pivot.Y), 0), 100)
+            Me.Owner.State.Wheel = circle
+            ' ZoomFadeMedium is a 0 to 255 alpha, scaled here to the 0 to 1 range.
+            Me.Owner.State.RenderWheel(graphics, GH_Canvas.ZoomFadeMedium / 255.0, Me.Selected)
+          End If
+          Exit Select
+      End Select
+    End Sub
+
+    ''' <summary>
+    ''' Set when a grip drag starts and cleared at the first move, so a click without any movement
+    ''' records no undo event.
+    ''' </summary>
+    Protected m_recordUndo As Boolean
+  End Class
+
+  ''' <summary>
+  ''' Colour parameter whose output palettes come from the wheel state and from integer inputs.
+  ''' </summary>
   Public Class GH_ColourWheel
     Inherits GH_Param(Of GH_Colour)
     Implements IGH_StateAwareObject
 
     Public Sub New()
       MyBase.New(New GH_InstanceDescription("Colour Wheel", "Wheel", "Creates a palette of related colours", "Params", "Input"))
-
-      ' A new wheel starts with the Triad scheme, the same default that Read falls back to.
-      m_grips = New GH_ColourWheelState()
-      m_grips.SetDefault(GH_ColourWheelStyle.Triad)
+      Me.m_grips.SetDefault(GH_ColourWheelStyle.Triad)
     End Sub
 
     Public Overrides Sub CreateAttributes()
-      m_attributes = New GH_ColourWheelAttributes(Me)
+      Me.m_attributes = New GH_ColourWheelAttributes(Me)
     End Sub
 
-    Protected Overrides ReadOnly Property Icon() As System.Drawing.Bitmap
+    Protected Overrides ReadOnly Property Icon As Bitmap
       Get
         Return My.Resources.Res_ObjectIcons.Obj_ColourWheel_24x24
       End Get
     End Property
-    Public Overrides ReadOnly Property Exposure() As GH_Exposure
+
+    Public Overrides ReadOnly Property Exposure As GH_Exposure
       Get
         Return GH_Exposure.tertiary Or GH_Exposure.dropdown
       End Get
     End Property
-    Public Overrides ReadOnly Property ComponentGuid() As System.Guid
+
+    Public Overrides ReadOnly Property ComponentGuid As Guid
       Get
         Return New Guid("{51A2EDE9-8F8C-4fdf-A375-999C2062EAB7}")
       End Get
     End Property
 
-#Region "Persistent State"
-
-    Protected m_grips As GH_ColourWheelState
-
-    Public Property State() As GH_ColourWheelState
+    Public Property State As GH_ColourWheelState
       Get
-        Return m_grips
+        Return Me.m_grips
       End Get
-      Set(ByVal value As GH_ColourWheelState)
-        ' Setting Nothing installs a fresh state, so m_grips is never Nothing after going through
-        ' this property.
-        If value Is Nothing Then
-          value = New GH_ColourWheelState()
+      Set(value As GH_ColourWheelState)
+        ' Assigning Nothing installs a fresh state, so State is never Nothing.
+        If (value Is Nothing) Then
+          value = New GH_ColourWheelState
         End If
-
-        m_grips = value
+        Me.m_grips = value
       End Set
     End Property
-#End Region
 
-#Region "UI"
-    Public Overrides Function AppendMenuItems(ByVal menu As System.Windows.Forms.ToolStripDropDown) As Boolean
+#Region "Menu"
+    ''' <summary>
+    ''' Append custom menu items.
+    ''' </summary>
+    Public Overrides Function AppendMenuItems(menu As ToolStripDropDown) As Boolean
+
       Menu_AppendWireDisplay(menu)
       Menu_AppendDisconnectWires(menu)
+
       GH_DocumentObject.Menu_AppendSeparator(menu)
+
       Menu_AppendFlattenParameter(menu)
       Menu_AppendGraftParameter(menu)
       Menu_AppendSimplifyParameter(menu)
+
       GH_DocumentObject.Menu_AppendSeparator(menu)
 
-      Dim modentry As ToolStripMenuItem
-      modentry = GH_DocumentObject.Menu_AppendItem(menu, "Monochromatic", New EventHandler(AddressOf Menu_MonochromaticClicked), My.Resources.Res_ContextMenu.ColourWheelMonochromatic)
-      Dim mbientry As ToolStripMenuItem
-      mbientry = GH_DocumentObject.Menu_AppendItem(menu, "Bichromatic", New EventHandler(AddressOf Menu_BichromaticClicked), My.Resources.Res_ContextMenu.ColourWheelBichromatic)
-      Dim mtrientry As ToolStripMenuItem
-      mtrientry = GH_DocumentObject.Menu_AppendItem(menu, "Trichromatic", New EventHandler(AddressOf Menu_TrichromaticClicked), My.Resources.Res_ContextMenu.ColourWheelTrichromatic)
-      Dim mtetrentry As ToolStripMenuItem
-      mtetrentry = GH_DocumentObject.Menu_AppendItem(menu, "Tetrachromatic", New EventHandler(AddressOf Menu_TetrachromaticClicked), My.Resources.Res_ContextMenu.ColourWheelTetrachromatic)
+      Dim monochromatic = GH_DocumentObject.Menu_AppendItem(menu, "Monochromatic", New EventHandler(AddressOf Menu_MonochromaticClicked), My.Resources.Res_ContextMenu.ColourWheelMonochromatic)
+      Dim bichromatic = GH_DocumentObject.Menu_AppendItem(menu, "Bichromatic", New EventHandler(AddressOf Menu_BichromaticClicked), My.Resources.Res_ContextMenu.ColourWheelBichromatic)
+      Dim trichromatic = GH_DocumentObject.Menu_AppendItem(menu, "Trichromatic", New EventHandler(AddressOf Menu_TrichromaticClicked), My.Resources.Res_ContextMenu.ColourWheelTrichromatic)
+      Dim tetrachromatic = GH_DocumentObject.Menu_AppendItem(menu, "Tetrachromatic", New EventHandler(AddressOf Menu_TetrachromaticClicked), My.Resources.Res_ContextMenu.ColourWheelTetrachromatic)
+
       GH_DocumentObject.Menu_AppendSeparator(menu)
 
-      Dim gcoentry As ToolStripMenuItem
-      gcoentry = GH_DocumentObject.Menu_AppendItem(menu, "Complementary", New EventHandler(AddressOf Menu_ComplementaryClicked), My.Resources.Res_ContextMenu.ColourWheelComplementary)
-      Dim gtrientry As ToolStripMenuItem
-      gtrientry = GH_DocumentObject.Menu_AppendItem(menu, "Triad", New EventHandler(AddressOf Menu_TriadClicked), My.Resources.Res_ContextMenu.ColourWheelTriad)
-      Dim gtetrentry As ToolStripMenuItem
-      gtetrentry = GH_DocumentObject.Menu_AppendItem(menu, "Tetrad", New EventHandler(AddressOf Menu_TetradClicked), My.Resources.Res_ContextMenu.ColourWheelTetrad)
+      Dim complementary = GH_DocumentObject.Menu_AppendItem(menu, "Complementary", New EventHandler(AddressOf Menu_ComplementaryClicked), My.Resources.Res_ContextMenu.ColourWheelComplementary)
+      Dim triad = GH_DocumentObject.Menu_AppendItem(menu, "Triad", New EventHandler(AddressOf Menu_TriadClicked), My.Resources.Res_ContextMenu.ColourWheelTriad)
+      Dim tetrad = GH_DocumentObject.Menu_AppendItem(menu, "Tetrad", New EventHandler(AddressOf Menu_TetradClicked), My.Resources.Res_ContextMenu.ColourWheelTetrad)
+
       GH_DocumentObject.Menu_AppendSeparator(menu)
 
-      modentry.ToolTipText = "A single continuous range of colours."
-      mbientry.ToolTipText = "Two separate colour ranges."
-      mtrientry.ToolTipText = "Three separate colour ranges."
-      mtetrentry.ToolTipText = "Four separate colour ranges."
+      monochromatic.ToolTipText = "A single continuous range of colours."
+      bichromatic.ToolTipText = "Two separate colour ranges."
+      trichromatic.ToolTipText = "Three separate colour ranges."
+      tetrachromatic.ToolTipText = "Four separate colour ranges."
 
-      gcoentry.ToolTipText = "Two complementary colour ranges."
-      gtrientry.ToolTipText = "Three distributed colour ranges."
-      gtetrentry.ToolTipText = "Four distributed colour ranges."
+      complementary.ToolTipText = "Two complementary colour ranges."
+      triad.ToolTipText = "Three distributed colour ranges."
+      tetrad.ToolTipText = "Four distributed colour ranges."
 
       Menu_AppendObjectHelp(menu)
       Return True
     End Function
 
-    Private Sub Menu_MonochromaticClicked(ByVal sender As Object, ByVal e As EventArgs)
-      ' The style check means choosing the current scheme records no undo step and triggers no new
-      ' solution.
-      If m_grips.Style <> GH_ColourWheelStyle.Monochromatic Then
-        ' The undo event is recorded before the style changes, so undo restores the earlier
-        ' scheme.
-        RecordUndoEvent("Monochromatic")
-        m_grips.Style = GH_ColourWheelStyle.Monochromatic
-        ' The lowest grip is set again to its current value after the style change, applying it
-        ' under the new style.
-        m_grips.SetGrip(GH_ColourWheelGrip.LowestIndex, m_grips.GetGrip(GH_ColourWheelGrip.LowestIndex))
-        ' Expiring makes the palettes regenerate with the new scheme.
-        ExpireSolution(True)
-      End If
+    Private Sub Menu_MonochromaticClicked(sender As Object, e As EventArgs)
+
+      ' Picking the current style does nothing, so no empty undo step or recompute is made.
+      If (Me.State.Style = GH_ColourWheelStyle.Monochromatic) Then Return
+      ' Undo is recorded before the style changes, so undo brings back the previous style.
+      RecordUndoEvent("Monochromatic")
+      Me.State.Style = GH_ColourWheelStyle.Monochromatic
+      Me.State.SetGrip(GH_ColourWheelGrip.LowestIndex, Me.State.GetGrip(GH_ColourWheelGrip.LowestIndex))
+      ExpireSolution(True)
+
+    End Sub
+    Private Sub Menu_BichromaticClicked(sender As Object, e As EventArgs)
+
+      If (Me.State.Style = GH_ColourWheelStyle.Bichromatic) Then Return
+      RecordUndoEvent("Bichromatic")
+      Me.State.Style = GH_ColourWheelStyle.Bichromatic
+      Me.State.SetGrip(GH_ColourWheelGrip.LowestIndex, Me.State.GetGrip(GH_ColourWheelGrip.LowestIndex))
+      ExpireSolution(True)
+
+    End Sub
+    Private Sub Menu_TrichromaticClicked(sender As Object, e As EventArgs)
+
+      If (Me.State.Style = GH_ColourWheelStyle.Trichromatic) Then Return
+      RecordUndoEvent("Trichromatic")
+      Me.State.Style = GH_ColourWheelStyle.Trichromatic
+      Me.State.SetGrip(GH_ColourWheelGrip.LowestIndex, Me.State.GetGrip(GH_ColourWheelGrip.LowestIndex))
+      ExpireSolution(True)
+
+    End Sub
+    Private Sub Menu_TetrachromaticClicked(sender As Object, e As EventArgs)
+
+      If (Me.State.Style = GH_ColourWheelStyle.Tetrachromatic) Then Return
+      RecordUndoEvent("Tetrachromatic")
+      Me.State.Style = GH_ColourWheelStyle.Tetrachromatic
+      Me.State.SetGrip(GH_ColourWheelGrip.LowestIndex, Me.State.GetGrip(GH_ColourWheelGrip.LowestIndex))
+      ExpireSolution(True)
+
     End Sub
 
-    Private Sub Menu_BichromaticClicked(ByVal sender As Object, ByVal e As EventArgs)
-      If m_grips.Style <> GH_ColourWheelStyle.Bichromatic Then
-        RecordUndoEvent("Bichromatic")
-        m_grips.Style = GH_ColourWheelStyle.Bichromatic
-        m_grips.SetGrip(GH_ColourWheelGrip.LowestIndex, m_grips.GetGrip(GH_ColourWheelGrip.LowestIndex))
-        ExpireSolution(True)
-      End If
-    End Sub
+    Private Sub Menu_ComplementaryClicked(sender As Object, e As EventArgs)
 
-    Private Sub Menu_TrichromaticClicked(ByVal sender As Object, ByVal e As EventArgs)
-      If m_grips.Style <> GH_ColourWheelStyle.Trichromatic Then
-        RecordUndoEvent("Trichromatic")
-        m_grips.Style = GH_ColourWheelStyle.Trichromatic
-        m_grips.SetGrip(GH_ColourWheelGrip.LowestIndex, m_grips.GetGrip(GH_ColourWheelGrip.LowestIndex))
-        ExpireSolution(True)
-      End If
-    End Sub
+      If (Me.State.Style = GH_ColourWheelStyle.Complementary) Then Return
+      RecordUndoEvent("Complementary")
+      Me.State.Style = GH_ColourWheelStyle.Complementary
+      Me.State.SetGrip(GH_ColourWheelGrip.LowestIndex, Me.State.GetGrip(GH_ColourWheelGrip.LowestIndex))
+      ExpireSolution(True)
 
-    Private Sub Menu_TetrachromaticClicked(ByVal sender As Object, ByVal e As EventArgs)
-      If m_grips.Style <> GH_ColourWheelStyle.Tetrachromatic Then
-        RecordUndoEvent("Tetrachromatic")
-        m_grips.Style = GH_ColourWheelStyle.Tetrachromatic
-        m_grips.SetGrip(GH_ColourWheelGrip.LowestIndex, m_grips.GetGrip(GH_ColourWheelGrip.LowestIndex))
-        ExpireSolution(True)
-      End If
     End Sub
+    Private Sub Menu_TriadClicked(sender As Object, e As EventArgs)
 
-    Private Sub Menu_ComplementaryClicked(ByVal sender As Object, ByVal e As EventArgs)
-      If m_grips.Style <> GH_ColourWheelStyle.Complementary Then
-        RecordUndoEvent("Complementary")
-        m_grips.Style = GH_ColourWheelStyle.Complementary
-        m_grips.SetGrip(GH_ColourWheelGrip.LowestIndex, m_grips.GetGrip(GH_ColourWheelGrip.LowestIndex))
-        ExpireSolution(True)
-      End If
+      If (Me.State.Style = GH_ColourWheelStyle.Triad) Then Return
+      RecordUndoEvent("Triad")
+      Me.State.Style = GH_ColourWheelStyle.Triad
+      Me.State.SetGrip(GH_ColourWheelGrip.LowestIndex, Me.State.GetGrip(GH_ColourWheelGrip.LowestIndex))
+      ExpireSolution(True)
+
     End Sub
+    Private Sub Menu_TetradClicked(sender As Object, e As EventArgs)
 
-    Private Sub Menu_TriadClicked(ByVal sender As Object, ByVal e As EventArgs)
-      If m_grips.Style <> GH_ColourWheelStyle.Triad Then
-        RecordUndoEvent("Triad")
-        m_grips.Style = GH_ColourWheelStyle.Triad
-        m_grips.SetGrip(GH_ColourWheelGrip.LowestIndex, m_grips.GetGrip(GH_ColourWheelGrip.LowestIndex))
-        ExpireSolution(True)
-      End If
+      If (Me.State.Style = GH_ColourWheelStyle.Tetrad) Then Return
+      RecordUndoEvent("Tetrad")
+      Me.State.Style = GH_ColourWheelStyle.Tetrad
+      Me.State.SetGrip(GH_ColourWheelGrip.LowestIndex, Me.State.GetGrip(GH_ColourWheelGrip.LowestIndex))
+      ExpireSolution(True)
+
     End Sub
-
-    Private Sub Menu_TetradClicked(ByVal sender As Object, ByVal e As EventArgs)
-      If m_grips.Style <> GH_ColourWheelStyle.Tetrad Then
-        RecordUndoEvent("Tetrad")
-        m_grips.Style = GH_ColourWheelStyle.Tetrad
-        m_grips.SetGrip(GH_ColourWheelGrip.LowestIndex, m_grips.GetGrip(GH_ColourWheelGrip.LowestIndex))
-        ExpireSolution(True)
-      End If
-    End Sub
-
 #End Region
-
-#Region "Solution"
 
     Protected Overrides Sub CollectVolatileData_FromSources()
-      ' Cleared first, so with no sources the output is empty.
-      m_data.Clear()
+      Me.VolatileData.Clear()
+      ' With no sources the output stays empty.
+      If Me.SourceCount = 0 Then Return
 
-      If (SourceCount = 0) Then
-        Return
-      End If
+      Dim tree As New DataTree(Of Integer)
 
-      'Collect integer values
-      Dim iTree As New DataTree(Of Integer)()
-
-      For Each source As IGH_Param In Sources
+      For Each source As IGH_Param In Me.Sources
         source.CollectData()
-        ' Only sources that finished collecting or computing contribute, and other sources are
-        ' skipped silently.
-        If (source.Phase = GH_SolutionPhase.Collected) OrElse (source.Phase = GH_SolutionPhase.Computed) Then
-          For ip As Integer = 0 To source.VolatileData.PathCount - 1
-            Dim ipath As GH_Path = source.VolatileData.Path(ip)
-            Dim ilist As IList = source.VolatileData.Branch(ip)
-            ' Empty input branches still create their path, so the branch layout of the input is
-            ' kept.
-            If (ilist.Count = 0) Then
-              iTree.EnsurePath(ipath)
-              Continue For
-            End If
-
-            For Each item As IGH_Goo In ilist
-              Dim x As Integer
-              ' A null item counts as 0 and still yields a palette, so it does not shift the items
-              ' that follow.
-              If (item Is Nothing) Then
-                iTree.Add(0, ipath)
-              ElseIf GH_Convert.ToInt32(item, x, GH_Conversion.Both) Then
-                iTree.Add(x, ipath)
+        ' Sources that did not reach the collected or computed phase give no input.
+        If source.Phase <> GH_SolutionPhase.Collected AndAlso source.Phase <> GH_SolutionPhase.Computed Then Continue For
+        For index As Integer = 0 To source.VolatileData.PathCount - 1
+          Dim path = source.VolatileData.Path(index)
+          Dim branch = source.VolatileData.Branch(index)
+          ' An empty input branch still creates its path in the tree.
+          If branch.Count = 0 Then
+            tree.EnsurePath(path)
+          Else
+            For i As Integer = 0 To branch.Count - 1
+              Dim ghGoo = DirectCast(branch(i), IGH_Goo)
+              Dim num As Integer
+              ' A null item counts as 0.
+              If ghGoo Is Nothing Then
+                tree.Add(0, path)
+              ElseIf GH_Convert.ToInt32(ghGoo, num, GH_Conversion.Both) Then
+                tree.Add(num, path)
               Else
-                ' A value that cannot become an integer is skipped with an error, and the
-                ' remaining items are still processed.
-                AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "The colour wheel must be supplied with integers")
+                ' Items that cannot be converted are reported and skipped. Items in the same
+                ' branch that do convert are still used.
+                Me.AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "The colour wheel must be supplied with integers")
               End If
-            Next item
-          Next ip
-        End If
-      Next source
-
-      'Process each branch
-      iTree.Graft(False)
-
-      ' The count grows by 3 before every branch, so the first branch passes 3, the second 6, the
-      ' third 9.
-      Dim total_grips As Integer = 0
-
-      For ip As Integer = 0 To iTree.BranchCount - 1
-        total_grips += 3
-        Dim path As GH_Path = iTree.Path(ip)
-        ' Grafting gives every integer its own branch, so each palette is built from the single
-        ' value at index 0 of one branch.
-        Dim palette_colours As List(Of Color) = m_grips.CreatePalette(total_grips, iTree.Branch(path)(0))
-        Dim palette_goo As New List(Of GH_Colour)()
-
-        For Each pcol As Color In palette_colours
-          palette_goo.Add(New GH_Colour(pcol))
+            Next
+          End If
         Next
+      Next
 
-        m_data.AppendRange(palette_goo, path)
-      Next ip
+      ' Grafting puts each integer on its own path, so every branch yields one palette from its
+      ' single value.
+      tree.Graft(False)
 
-      m_data.TrimExcess()
+      Dim num2 As Integer = 0
+      For index As Integer = 0 To tree.BranchCount - 1
+        num2 += 3
+        Dim path As GH_Path = tree.Path(index)
+        ' The first argument grows by 3 for each branch, giving 3, 6, 9 and so on.
+        Dim palette As List(Of Color) = Me.State.CreatePalette(num2, tree.Branch(path)(0))
+        Dim colours As New List(Of GH_Colour)
+        For Each col As Color In palette
+          colours.Add(New GH_Colour(col))
+        Next
+        Me.m_data.AppendRange(colours, path)
+      Next
+
+      Me.m_data.TrimExcess()
+
     End Sub
 
-
-#End Region
-
-#Region "IO"
-    ''' <summary>
-    ''' The grip state is written before the base data, in the same order Read uses.
-    ''' </summary>
-    Public Overrides Function Write(ByVal writer As GH_IO.Serialization.GH_IWriter) As Boolean
-      m_grips.Write(writer)
+    Public Overrides Function Write(writer As GH_IO.Serialization.GH_IWriter) As Boolean
+      Me.State.Write(writer)
       Return MyBase.Write(writer)
     End Function
-    Public Overrides Function Read(ByVal reader As GH_IO.Serialization.GH_IReader) As Boolean
-      ' The grips are reset to the Triad default before reading, so the read never builds on the
-      ' previous state of this object.
-      m_grips.SetDefault(GH_ColourWheelStyle.Triad)
-      m_grips.Read(reader)
+    Public Overrides Function Read(reader As GH_IO.Serialization.GH_IReader) As Boolean
+      ' Resetting to the Triad default first means any field that Read leaves unset matches a
+      ' newly created wheel.
+      Me.State.SetDefault(GH_ColourWheelStyle.Triad)
+      Me.State.Read(reader)
       Return MyBase.Read(reader)
     End Function
-#End Region
+
+#Region "IGH_StateAwareObject Members"
 
     Public Function SaveState() As String Implements IGH_StateAwareObject.SaveState
+      ' SaveState and LoadState both use a chunk named "Wheel". Renaming one alone would break
+      ' undo of wheel changes.
       Dim chunk As New GH_IO.Serialization.GH_LooseChunk("Wheel")
-      m_grips.Write(chunk)
+      Me.State.Write(chunk)
       Return chunk.Serialize_Xml()
     End Function
-    ''' <summary>
-    ''' This uses the same "Wheel" chunk name and grip format as SaveState, so the two strings must
-    ''' stay compatible.
-    ''' </summary>
-    Public Sub LoadState(ByVal state As String) Implements IGH_StateAwareObject.LoadState
+
+    Public Sub LoadState(state As String) Implements IGH_StateAwareObject.LoadState
       Dim chunk As New GH_IO.Serialization.GH_LooseChunk("Wheel")
       chunk.Deserialize_Xml(state)
-      m_grips.Read(chunk)
+      Me.State.Read(chunk)
     End Sub
+
+#End Region
+
+    Private m_grips As New GH_ColourWheelState
+
   End Class
 End Namespace

@@ -1,126 +1,133 @@
 Imports System.ComponentModel
-Imports Grasshopper.Kernel.Special
+Imports System.Runtime.InteropServices
+
 Imports Grasshopper.Rhinoceros
 Imports Grasshopper.Rhinoceros.Annotations
+Imports Grasshopper.Rhinoceros.Model
+
 Imports Rhino
 Imports Rhino.DocObjects
 Imports Rhino.Geometry
 Imports Rhino.Runtime
-Imports GH_IO.Serialization
-Imports System.IO
-Imports System.Linq
 
 Namespace Grasshopper.Kernel.Types
 
   Partial Public MustInherit Class GH_AnnotationBase
     Inherits GH_GeometricGoo(Of AnnotationBase)
-    Implements IGH_GeometricGooWithObjRef
-    Implements IGH_PreviewData
-    Implements IGH_BakeAwareData
-    Implements Rhinoceros.IGH_PushAwareContentGeometry
-
-#Region "GetObjRef and IGH_Goo Members"
+    Implements IGH_GeometricGooWithObjRef, IGH_PreviewData, IGH_BakeAwareData, IGH_PushAwareContentGeometry
 
     ''' <summary>
-    ''' Both corners are NaN, so this box is never valid. It is returned only when there is no value
-    ''' to measure.
+    ''' NaN corners mark "no box" for a missing value or an invalid clipping box; callers see this
+    ''' box instead of a degenerate box at the origin.
     ''' </summary>
-    Private Shared ReadOnly EmptyBoundingBox As New BoundingBox(New Point3d(Double.NaN, Double.NaN, Double.NaN), New Point3d(Double.NaN, Double.NaN, Double.NaN))
+    Private Shared ReadOnly EmptyBoundingBox As BoundingBox = New BoundingBox(New Point3d(Double.NaN, Double.NaN, Double.NaN), New Point3d(Double.NaN, Double.NaN, Double.NaN))
 
+#Region "constructors"
     Protected Sub New()
-      MyBase.New()
     End Sub
-    ''' <summary>
-    ''' This constructor can be used by derived classes to perform necessary initialization, such as Assigning the private member variables
-    ''' </summary>
+
     Protected Sub New(annotation As AnnotationBase)
-      ' The value is a copy, and its style id is reset to Unset, so it carries no tie to a
-      ' document style table. The style is kept in m_style and the overrides in m_overrides
-      ' instead.
-      MyBase.New(DirectCast(annotation.Duplicate(), AnnotationBase))
-      ' Overrides are read from the caller's annotation, which still holds its parent style; the
-      ' stored copy no longer can.
-      m_overrides = ModelAnnotationStyle.Attributes.From(annotation, If(annotation?.ParentDimensionStyle?.Document, Instances.ActiveRhinoDoc))
-      m_style = annotation?.ParentDimensionStyle
-      m_value.DimensionStyleId = ModelAnnotationStyle.Unset.Id
+      MyBase.New(CType(annotation.Duplicate(), AnnotationBase))
+      ' Override attributes are resolved against the annotation's style document, or the active
+      ' document when it has none.
+      m_overrides = CType(ModelAnnotationStyle.Attributes.From(annotation, If(annotation?.ParentDimensionStyle?.Document(), Instances.ActiveRhinoDoc)), ModelAnnotationStyle)
+      m_style = CType(annotation?.ParentDimensionStyle, ModelAnnotationStyle)
+      ' The stored value never keeps a document style id; the style lives in m_style and the
+      ' per-item overrides in m_overrides, and both are applied again when drawing, baking or
+      ' scripting.
+      m_value.DimensionStyleId = ModelAnnotationStyle.Unset.Id.Value
     End Sub
+
     Protected Sub New(annotation As AnnotationBase, style As ModelAnnotationStyle)
-      MyBase.New(DirectCast(annotation.Duplicate(), AnnotationBase))
-      m_overrides = ModelAnnotationStyle.Attributes.From(annotation, If(annotation?.ParentDimensionStyle?.Document, Instances.ActiveRhinoDoc))
-      ' An explicitly passed style takes precedence over the annotation's own parent style.
+      MyBase.New(CType(annotation.Duplicate(), AnnotationBase))
+      m_overrides = CType(ModelAnnotationStyle.Attributes.From(annotation, If(annotation?.ParentDimensionStyle?.Document(), Instances.ActiveRhinoDoc)), ModelAnnotationStyle)
+      ' An explicit style takes precedence over the annotation's own parent style.
       m_style = If(style, CType(annotation?.ParentDimensionStyle, ModelAnnotationStyle))
-      m_value.DimensionStyleId = ModelAnnotationStyle.Unset.Id
+      m_value.DimensionStyleId = ModelAnnotationStyle.Unset.Id.Value
     End Sub
-    ''' <summary>
-    ''' This constructor is used to make sure that references are parsed correctly by derived classes
-    ''' </summary>
-    ''' <param name="ref_guid">Reference ID of the geometry</param>
+
     Protected Sub New(ref_guid As Guid)
       m_ref_guid = ref_guid
     End Sub
 
-    ''' <summary>
-    ''' Discarding the built-in assignment operators of MemberwiseClone, this member
-    ''' allows derived classes the opportunity to build their own implementation
-    ''' of this.
-    ''' </summary>
-    ''' <param name="other">Other instance.</param>
     Protected Sub New(other As GH_AnnotationBase)
-      ' The value is deep-copied, but overrides and style are shared by reference with the other
-      ' instance.
-      MyBase.New(DirectCast(other.m_value?.Duplicate(), AnnotationBase))
+      MyBase.New(CType(other.m_value?.Duplicate(), AnnotationBase))
       m_overrides = other.m_overrides
       m_style = other.m_style
-      If m_value IsNot Nothing Then
-        m_value.DimensionStyleId = ModelAnnotationStyle.Unset.Id
-      End If
+      If m_value IsNot Nothing Then m_value.DimensionStyleId = ModelAnnotationStyle.Unset.Id.Value
       m_ref_guid = other.m_ref_guid
     End Sub
 
     Protected Sub New(objectReference As ObjRef)
       m_ref_guid = objectReference.ObjectId
-      ' A new ObjRef is built from the document and id, so disposing m_objref later never disposes
-      ' the caller's instance.
+      ' A separate ObjRef is built so this item does not depend on the lifetime of the one passed
+      ' in.
       m_objref = New ObjRef(objectReference.Document, objectReference.ObjectId)
     End Sub
+#End Region
 
+    ''' <summary>
+    ''' Gets an object reference to this object.
+    ''' </summary>
     Private Function GetObjRef() As ObjRef Implements IGH_GeometricGooWithObjRef.GetObjRef
       If m_objref IsNot Nothing Then
-        ' Callers get a copy, so their disposing it leaves m_objref usable.
+        ' A new ObjRef is returned each time so the caller can dispose of it without touching the
+        ' cached one.
         Return New ObjRef(m_objref)
-      ElseIf ReferenceID <> Guid.Empty Then
-        Return New ObjRef(Nothing, ReferenceID)
-      Else
-        Return Nothing
       End If
+      Return If(ReferenceID <> Guid.Empty, New ObjRef(CType(Nothing, RhinoDoc), ReferenceID), Nothing)
     End Function
+
+#Region "properties"
+    ''' <summary>
+    ''' A copy of this annotation goo, of the same derived type.
+    ''' </summary>
+    Public MustOverride Function DuplicateAnnotation() As GH_AnnotationBase
+
+    ''' <summary>
+    ''' The annotation geometry type this goo holds; casts accept only geometry of this type.
+    ''' </summary>
+    Protected MustOverride ReadOnly Property ValueType As Type
+
     Public Overrides Function Duplicate() As IGH_Goo
       Return DuplicateAnnotation()
     End Function
+
     Public Overrides Function DuplicateGeometry() As IGH_GeometricGoo
       Return DuplicateAnnotation()
     End Function
-    Private Function DuplicateValue(parentDimensionStyle As Rhino.DocObjects.DimensionStyle) As AnnotationBase
-      If m_value Is Nothing Then Return Nothing
-      ' Changes below act on this duplicate only; m_value keeps the Unset style id.
-      Dim dup As AnnotationBase = CType(m_value.Duplicate().DuplicateShallow(), AnnotationBase)
-      dup.ParentDimensionStyle = parentDimensionStyle
-      If dup.ParentDimensionStyle Is Nothing Then
-        dup.DimensionStyleId = ModelAnnotationStyle.Unset.Id
+
+    Private Function DuplicateValue(parentDimensionStyle As DimensionStyle) As AnnotationBase
+      If m_value Is Nothing Then
+        Return Nothing
       End If
-      ' Overrides are applied on top of the parent style's dimension style, so they win on every
-      ' field they set.
+
+      Dim annotation As AnnotationBase = CType(m_value.Duplicate().DuplicateShallow(), AnnotationBase)
+
+      annotation.ParentDimensionStyle = parentDimensionStyle
+      ' With no parent style, the id is set to unset so the copy never points at a style it was
+      ' not given.
+      If annotation.ParentDimensionStyle Is Nothing Then
+        annotation.DimensionStyleId = ModelAnnotationStyle.Unset.Id.Value
+      End If
+
+      ' Overrides
       If [Overrides] IsNot Nothing Then
-        dup.SetOverrideDimStyle([Overrides].ToDimensionStyle(dup.DimensionStyle))
+        annotation.SetOverrideDimStyle([Overrides].ToDimensionStyle(annotation.DimensionStyle))
       End If
-      dup.Font = dup.Font
-      Return dup
+
+      ' Fix font, so sub annotations get the correct font too.
+      annotation.Font = annotation.Font
+
+      Return annotation
     End Function
+
     Public Overrides ReadOnly Property IsValid As Boolean
       Get
-        Return (m_value IsNot Nothing) AndAlso m_value.IsValid
+        Return m_value IsNot Nothing AndAlso m_value.IsValid
       End Get
     End Property
+
     Public Overrides ReadOnly Property IsValidWhyNot As String
       Get
         Return GH_Format.FormatAnnotationValidity(m_value, TypeName)
@@ -129,45 +136,60 @@ Namespace Grasshopper.Kernel.Types
 
     Private ReadOnly Property Corners As Point3d()
       Get
-        If m_value Is Nothing Then Return Array.Empty(Of Point3d)
-        If (m_corners Is Nothing) Then
-          Using display = CreateDisplay(m_value, Instances.ActiveRhinoDoc)
+        If m_value Is Nothing Then Return Array.Empty(Of Point3d)()
+        If m_corners Is Nothing Then
+          Using annotation As AnnotationBase = CreateDisplay(m_value, Instances.ActiveRhinoDoc)
+            ' The display copy is moved into world XY, so its box is axis-aligned in the
+            ' annotation's own plane; mapping the corners back gives an oriented box rather than a
+            ' loose world-aligned one.
+            Dim to_plane As Transform = Rhino.Geometry.Transform.ChangeBasis(Plane.WorldXY, m_value.Plane)
+            annotation.Transform(to_plane)
 
-            ' The bounding box is measured in the annotation plane's own frame, so the box stays
-            ' aligned with the text instead of growing to a loose world-axis box when the plane is
-            ' rotated.
-            Dim xf As Transform = Rhino.Geometry.Transform.ChangeBasis(Plane.WorldXY, m_value.Plane)
-            display.Transform(xf)
+            Dim explodeResult As IEnumerable(Of GeometryBase) = Array.Empty(Of GeometryBase)()
+            Select Case annotation.AnnotationType
+              Case AnnotationType.Text
+                Dim text As TextEntity = DirectCast(annotation, TextEntity)
+                If text.TextOrientation = TextOrientation.InPlane Then
+                  explodeResult = text.Explode()
+                End If
+              Case AnnotationType.Leader
+                explodeResult = DirectCast(annotation, Leader).Explode()
+              Case Else
+                If TypeOf annotation Is Dimension Then
+                  Dim dim_item As Dimension = DirectCast(annotation, Dimension)
+                  ' With no active document, dimension text is measured in millimetres.
+                  Dim unitSystem As LengthUnit = If(Instances.ActiveRhinoDoc?.ModelUnits, LengthUnit.Millimeters)
+                  dim_item.UpdateDimensionText(dim_item.DimensionStyle, unitSystem)
+                  explodeResult = dim_item.Explode()
+                End If
+            End Select
 
-            Dim bbox As BoundingBox = display.GetBoundingBox(Rhino.Geometry.Transform.Identity)
+            ' Text starts from an empty box and counts only through its exploded non-text pieces.
+            ' Text that is not in-plane explodes to nothing, so the box stays invalid and the
+            ' corners fall back to the plane origin below.
+            Dim bbox As BoundingBox = If(TypeOf annotation Is TextEntity, Rhino.Geometry.BoundingBox.Empty, annotation.GetBoundingBox(True))
 
-            ' Maps the plane-frame corners back to world coordinates. The scale is applied first,
-            ' about the plane origin; for example, with a dimension scale of 2, a text box from
-            ' (0,0) to (10,3) in the plane becomes (0,0) to (20,6) before this mapping.
-            Dim scale_xf As Transform = Rhino.Geometry.Transform.ChangeBasis(m_value.Plane, Plane.WorldXY)
-            ' Text lying in its plane is scaled by the dimension scale, text facing the camera gets no bounding box.
-            Dim s As Double = 1.0
-            If display.AnnotationType = AnnotationType.Text Then
-              Dim text As TextEntity = DirectCast(display, TextEntity)
-              If (text.TextOrientation = TextOrientation.InPlane) Then
-                ' A dimension scale in the overrides wins over the style's; with neither, the
-                ' scale stays 1.0.
-                s = If([Overrides]?.DimensionScale, (Style?.DimensionScale).GetValueOrDefault(1.0))
-              Else
-                ' The NaN box is not valid, so no corners come from it and the plane origin is
-                ' used below.
-                bbox = EmptyBoundingBox
+            For Each g As GeometryBase In explodeResult
+              If TypeOf g Is TextEntity Then
+                Continue For
               End If
-            End If
-            Dim scale_dim As Transform = Rhino.Geometry.Transform.Scale(Point3d.Origin, s)
-            ' apply s - scale to the bounding box. and get the corners
-            m_corners = If(bbox.IsValid, bbox.GetCorners().Select(Function(x) scale_xf * scale_dim * x).ToArray(), Array.Empty(Of Point3d)())
+
+              bbox.Union(g.GetBoundingBox(True))
+              g.Dispose()
+            Next
+
+            Dim from_plane As Transform = Rhino.Geometry.Transform.ChangeBasis(m_value.Plane, Plane.WorldXY)
+            ' The scale is applied in plane space about the plane origin, then mapped back to
+            ' world. Example: with DimensionScale 2, a box corner at plane coordinates (3, 1, 0)
+            ' becomes (6, 2, 0) before from_plane places it in the world.
+            Dim scale_transform As Transform = Rhino.Geometry.Transform.Scale(Point3d.Origin, If([Overrides]?.DimensionScale, 1.0))
+            m_corners = If(bbox.IsValid, bbox.GetCorners().Select(Function(x) from_plane * scale_transform * x).ToArray(), Array.Empty(Of Point3d)())
           End Using
-          'if corners is empty then get plane origin point to display 
-          If (m_corners.Length = 0) Then
-            ' Once m_value is set, Corners is never empty, so Boundingbox becomes a single-point
-            ' box at the plane origin rather than an invalid one.
-            m_corners = { m_value.Plane.Origin }
+
+          ' This guarantees at least one corner whenever a value exists, so Boundingbox only
+          ' returns the NaN box when m_value is Nothing.
+          If m_corners.Length = 0 Then
+            m_corners = New Point3d() {m_value.Plane.Origin}
           End If
         End If
         Return m_corners
@@ -176,19 +198,24 @@ Namespace Grasshopper.Kernel.Types
 
     Public Overrides ReadOnly Property Boundingbox As BoundingBox
       Get
-        Dim pts As Point3d() = Me.Corners
-        Return If(pts.Length = 0, EmptyBoundingBox, New BoundingBox(pts))
+        Dim corners As Point3d() = Me.Corners
+        If corners.Length = 0 Then Return EmptyBoundingBox
+        Return New BoundingBox(corners)
       End Get
     End Property
+
     Public Overrides Function GetBoundingBox(xform As Transform) As BoundingBox
-      Dim pts As Point3d() = Me.Corners
-      Return If(pts.Length = 0, EmptyBoundingBox, New BoundingBox(pts, xform))
+      Dim corners As Point3d() = Me.Corners
+      If corners.Length = 0 Then Return EmptyBoundingBox
+      Return New BoundingBox(corners, xform)
     End Function
+
     Public Overrides ReadOnly Property TypeDescription As String
       Get
         Return "Rhino Annotation"
       End Get
     End Property
+
     Public Overrides ReadOnly Property TypeName As String
       Get
         Return "Annotation"
@@ -199,27 +226,32 @@ Namespace Grasshopper.Kernel.Types
     Public Function GetOverrides() As DimensionStyle
       Return [Overrides].ToDimensionStyle(Nothing)
     End Function
+
     <EditorBrowsable(EditorBrowsableState.Never)>
     Public Function SetOverrides(style As DimensionStyle) As Boolean
-      [Overrides] = ModelAnnotationStyle.Attributes.From(style, Nothing)
+      [Overrides] = CType(ModelAnnotationStyle.Attributes.From(style, Nothing), ModelAnnotationStyle)
       Return True
     End Function
+#End Region
 
-    Public Overloads Overrides Property Value As AnnotationBase
+#Region "object transforms"
+    Public Overrides Property Value As AnnotationBase
       Get
         Return MyBase.Value
       End Get
       Set(value As AnnotationBase)
-        ' Assigning the current instance again keeps the caches and overrides as they are.
-        If ReferenceEquals(m_value, value) Then Return
-        ' Overrides must be read from the incoming value before it is copied and its style id
-        ' cleared.
-        m_overrides = ModelAnnotationStyle.Attributes.From(value, If(value?.ParentDimensionStyle?.Document, Instances.ActiveRhinoDoc))
-        MyBase.Value = CType(value?.Duplicate(), AnnotationBase)
-        m_value.DimensionStyleId = ModelAnnotationStyle.Unset.Id
-        ' Both caches were built from the previous value.
-        m_corners = Nothing
-        m_display = Nothing
+        If Not ReferenceEquals(m_value, value) Then
+          ' Overrides are read from the incoming annotation while it still points at its own
+          ' style; the copy stored below is then detached from any document style.
+          m_overrides = CType(ModelAnnotationStyle.Attributes.From(value, If(value?.ParentDimensionStyle?.Document(), Instances.ActiveRhinoDoc)), ModelAnnotationStyle)
+          MyBase.Value = CType(value?.Duplicate(), AnnotationBase)
+
+          ' Set m_Value parent dimension style id to unset
+          m_value.DimensionStyleId = ModelAnnotationStyle.Unset.Id.Value
+          m_clipping_box = Nothing
+          m_corners = Nothing
+          m_display = Nothing
+        End If
       End Set
     End Property
 
@@ -241,497 +273,397 @@ Namespace Grasshopper.Kernel.Types
       End Set
     End Property
 
-    ''' <summary>
-    ''' Gets or sets the text as displayed formatted as plain text with fields (no RTF).
-    ''' </summary>
     Friend Overridable Property PlainText As String
       Get
         Return m_value?.PlainTextWithFields
       End Get
       Set(value As String)
-        ' An ordinal comparison skips the rewrite when the text is unchanged. Any rewrite replaces
-        ' rich formatting with RTF built from plain text.
-        If m_value IsNot Nothing AndAlso Not String.Equals(m_value.PlainTextWithFields, value, StringComparison.Ordinal) Then
-          m_value.RichText = AnnotationBase.PlainTextToRtf(value)
+        If m_value Is Nothing Then
+          Return
         End If
+
+        ' Unchanged text returns early and keeps the existing rich formatting; any change replaces
+        ' the whole rich text with plain text converted to RTF.
+        If String.Equals(m_value.PlainTextWithFields, value, StringComparison.Ordinal) Then
+          Return
+        End If
+
+        m_value.RichText = AnnotationBase.PlainTextToRtf(value)
       End Set
     End Property
+
     Public Overrides Function ToString() As String
-      If m_value Is Nothing Then Return "Null Annotation"
-      Dim prefix As String = String.Empty
-      If IsReferencedGeometry Then prefix = "Referenced "
-      Return String.Format("{0}Annotation", prefix)
+      If m_value Is Nothing Then
+        Return "Null Annotation"
+      End If
+
+      Dim type_name As String = String.Empty
+      If IsReferencedGeometry Then type_name = "Referenced "
+
+      Return String.Format("{0}Annotation", type_name)
     End Function
+
+    ''' <summary>
+    ''' Provides access to the resource guid for this annotation.
+    ''' </summary>
     Public Overrides Property ReferenceID As Guid
       Get
         Return m_ref_guid
       End Get
-      Set
-        m_ref_guid = Value
-        ' The ObjRef is kept only while it still points at the referenced id, so LoadGeometry
-        ' cannot reload the previous object.
-        If (m_objref IsNot Nothing) AndAlso (m_objref.ObjectId <> m_ref_guid) Then
-          m_objref.Dispose()
-          m_objref = Nothing
+      Set(value As Guid)
+        m_ref_guid = value
+        If m_objref IsNot Nothing Then
+          ' Check it's the same as the one we have stored.
+          ' Don't wait until the next LoadGeometry event to discover something is wrong.
+          If m_objref.ObjectId <> m_ref_guid Then
+            m_objref.Dispose()
+            m_objref = Nothing
+          End If
         End If
       End Set
     End Property
 
     Public Overrides Sub ClearCaches()
       MyBase.ClearCaches()
-      ' The display cache is dropped only when it is a separate object from the value.
-      If Not ReferenceEquals(m_value, m_display) Then m_display = Nothing
+
+      ' m_display is dropped unless it is the very same object as m_value.
+      If Not ReferenceEquals(m_value, m_display) Then
+        m_display = Nothing
+      End If
+      m_clipping_box = Nothing
       m_corners = Nothing
-      ' Resetting the CRC makes the next preview reapply the document's current style.
+      ' A zero CRC makes the next draw re-apply the current document style unless the CRC happens
+      ' to be zero as well.
       m_parent_crc = 0UI
     End Sub
 
     Public Overrides ReadOnly Property IsGeometryLoaded As Boolean
       Get
+        ' Annotation is loaded if everything we need is in memory
         If m_value Is Nothing Then Return False
 
-        ' A value without a style counts as not loaded, and a referenced style must itself be
-        ' loaded.
-        Return (m_style IsNot Nothing) AndAlso
-               (Not (DirectCast(m_style, IGH_ReferencedData).IsReferencedData) OrElse
-                 DirectCast(m_style, IGH_ReferencedData).IsReferencedDataLoaded)
+        ' A missing style counts as not loaded, even for a local annotation.
+        If m_style Is Nothing Then Return False
+
+        If DirectCast(m_style, IGH_ReferencedData).IsReferencedData Then
+          If Not DirectCast(m_style, IGH_ReferencedData).IsReferencedDataLoaded Then
+            Return False
+          End If
+        End If
+        Return True
       End Get
     End Property
+
     Public Overrides Function LoadGeometry() As Boolean
-      ' Only an ObjRef that still has a document can reload from the model.
       If m_objref?.Document IsNot Nothing Then
         Return LoadGeometry(m_objref)
-      Else
-        Return MyBase.LoadGeometry()
       End If
+
+      Return MyBase.LoadGeometry()
     End Function
+
     Public Overrides Function LoadGeometry(doc As RhinoDoc) As Boolean
-      ' The load result is not used; the outcome is read from IsGeometryLoaded, which also depends
-      ' on the style.
       If IsReferencedGeometry Then
-        LoadGeometry(New ObjRef(doc, ReferenceID))
+        Dim objRef As New ObjRef(doc, ReferenceID)
+        LoadGeometry(objRef)
       End If
+
+      ' The result comes from IsGeometryLoaded, so an annotation whose referenced style is not
+      ' loaded still reports False.
       Return IsGeometryLoaded
     End Function
+
     Private Overloads Function LoadGeometry(objRef As ObjRef) As Boolean
       ClearCaches()
-      ' This instance takes ownership of objRef and disposes the one it replaces.
+      ' This item takes ownership of objRef and disposes of the one it held before, unless it is
+      ' the same instance.
       If Not ReferenceEquals(objRef, m_objref) Then
         m_objref?.Dispose()
         m_objref = objRef
       End If
-      Dim annotation = TryCast(objRef.Object()?.Geometry, AnnotationBase)
-      ' Only annotations of this goo's own value type are accepted; anything else clears value,
-      ' style and overrides.
-      If annotation IsNot Nothing AndAlso ValueType.IsAssignableFrom(annotation.[GetType]()) Then
-        ' Style and overrides are taken from the document object before the copy has its style id
-        ' cleared.
-        m_style = objRef.Document.DimStyles.FindId(annotation.DimensionStyleId)
-        m_overrides = ModelAnnotationStyle.Attributes.From(annotation, objRef.Document)
+
+      Dim rhinoObj As RhinoObject = objRef.Object()
+      Dim annotation As AnnotationBase = TryCast(rhinoObj?.Geometry, AnnotationBase)
+      ' Only geometry assignable to ValueType is accepted; any other object, or a missing one,
+      ' clears value, style and overrides together.
+      If annotation IsNot Nothing AndAlso ValueType.IsAssignableFrom(annotation.GetType()) Then
+        ' The style is resolved by id from the source document before the copy's id is detached
+        ' below.
+        m_style = CType(objRef.Document.DimStyles.FindId(annotation.DimensionStyleId), ModelAnnotationStyle)
+        m_overrides = CType(ModelAnnotationStyle.Attributes.From(annotation, objRef.Document), ModelAnnotationStyle)
         m_value = TryCast(annotation.Duplicate(), AnnotationBase)
-        m_value.DimensionStyleId = ModelAnnotationStyle.Unset.Id
+        m_value.DimensionStyleId = ModelAnnotationStyle.Unset.Id.Value
       Else
         m_style = Nothing
         m_overrides = Nothing
         m_value = Nothing
       End If
+
       Return m_value IsNot Nothing
     End Function
+#End Region
 
+#Region "manipulation"
     Public Overrides Function Transform(xform As Transform) As IGH_GeometricGoo
-      If Not IsValid Then
-        Return Nothing
-      End If
+      If Not IsValid Then Return Nothing
+
+      ' A non-similarity transform (shear, non-uniform scale) can only apply after the annotation
+      ' is made deformable.
       If xform.SimilarityType = TransformSimilarityType.NotSimilarity Then
-        ' Without this, a non-similarity transform such as a skew or non-uniform scale would not
-        ' deform the annotation.
         m_value.MakeDeformable()
       End If
       m_value.Transform(xform)
-      ' The transformed value no longer matches the model object, so the reference is dropped. The
-      ' instance itself is modified and returned.
+      ' The transformed geometry no longer matches the document object, so the reference is
+      ' dropped. The value is changed in place and Me is returned.
       ReferenceID = Guid.Empty
+
       Return Me
     End Function
-    Public Overrides Function Morph(xmorph As SpaceMorph) As IGH_GeometricGoo
-      If Not IsValid Then
-        Return Nothing
-      End If
-      ' The morph is reduced to a plane-to-plane move of a world-aligned plane at the box center,
-      ' so the annotation moves and turns rigidly rather than bending.
-      Dim box As BoundingBox = m_value.GetBoundingBox(True)
-      Dim basePlane As Plane = Plane.WorldXY
-      basePlane.Origin = box.Center
-      Dim morph_plane As Plane = basePlane
-      If Not xmorph.Morph(morph_plane) Then
-        ' If the plane cannot be morphed, the transform becomes the identity.
-        morph_plane = basePlane
-      End If
-      Dim xform As Transform = Rhino.Geometry.Transform.PlaneToPlane(basePlane, morph_plane)
-      Return Transform(xform)
-    End Function
 
-    ''' <summary>
-    ''' Callers must pass two non-null annotations. After the AnnotationType check, both are cast to
-    ''' the same dimension subtype. Points are compared exactly, with no tolerance.
-    ''' </summary>
+    Public Overrides Function Morph(xmorph As SpaceMorph) As IGH_GeometricGoo
+      If Not IsValid Then Return Nothing
+
+      ' The annotation is moved, not deformed. Only a plane at the box centre is morphed, and a
+      ' rigid plane-to-plane transform follows. If the morph fails, the transform is the identity,
+      ' but the reference is still dropped.
+      Dim bbox As BoundingBox = m_value.GetBoundingBox(True)
+
+      Dim source_plane As Plane = Plane.WorldXY
+      source_plane.Origin = bbox.Center
+
+      Dim target_plane As Plane = source_plane
+      If Not xmorph.Morph(target_plane) Then
+        target_plane = source_plane
+      End If
+
+      Return Transform(Rhino.Geometry.Transform.PlaneToPlane(source_plane, target_plane))
+    End Function
+#End Region
+
+#Region "internal utility functions"
     Friend Shared Function GeometryEquals(left As AnnotationBase, right As AnnotationBase) As Boolean
+      ' The types are checked first; the DirectCasts on right below rely on both sides having the
+      ' same annotation type.
       If left.AnnotationType <> right.AnnotationType Then
         Return False
       End If
       If left.Plane <> right.Plane Then
         Return False
       End If
+
       If left.RichText <> right.RichText Then
         Return False
       End If
+
       If TypeOf left Is Dimension Then
-        Dim dim_left As Dimension = DirectCast(left, Dimension)
-        Dim dim_right As Dimension = DirectCast(right, Dimension)
-        If dim_left.PlainUserText <> dim_right.PlainUserText Then
+        Dim l_dim As Dimension = DirectCast(left, Dimension)
+        Dim r_dim As Dimension = DirectCast(right, Dimension)
+        If l_dim.PlainUserText <> r_dim.PlainUserText Then
           Return False
         End If
-        ' Validate specific types of dimensions
+
         If TypeOf left Is LinearDimension Then
-          Dim ldim_left As LinearDimension = DirectCast(left, LinearDimension)
-          Dim ldim_right As LinearDimension = DirectCast(right, LinearDimension)
-          If ldim_left.ExtensionLine1End <> ldim_right.ExtensionLine1End Then
+          Dim l_lin_dim As LinearDimension = DirectCast(left, LinearDimension)
+          Dim r_lin_dim As LinearDimension = DirectCast(right, LinearDimension)
+
+          If l_lin_dim.ExtensionLine1End <> r_lin_dim.ExtensionLine1End Then
             Return False
           End If
-          If ldim_left.ExtensionLine2End <> ldim_right.ExtensionLine2End Then
+
+          If l_lin_dim.ExtensionLine2End <> r_lin_dim.ExtensionLine2End Then
             Return False
           End If
-          If ldim_left.Arrowhead1End <> ldim_right.Arrowhead1End Then
+
+          If l_lin_dim.Arrowhead1End <> r_lin_dim.Arrowhead1End Then
             Return False
           End If
-          If ldim_left.Arrowhead2End <> ldim_right.Arrowhead2End Then
+
+          If l_lin_dim.Arrowhead2End <> r_lin_dim.Arrowhead2End Then
             Return False
           End If
-          If ldim_left.DimensionLinePoint <> ldim_right.DimensionLinePoint Then
+
+          If l_lin_dim.DimensionLinePoint <> r_lin_dim.DimensionLinePoint Then
             Return False
           End If
         ElseIf TypeOf left Is AngularDimension Then
-          Dim adim_left As AngularDimension = DirectCast(left, AngularDimension)
-          Dim adim_right As AngularDimension = DirectCast(right, AngularDimension)
-          If adim_left.CenterPoint <> adim_right.CenterPoint Then
+          Dim l_ang_dim As AngularDimension = DirectCast(left, AngularDimension)
+          Dim r_ang_dim As AngularDimension = DirectCast(right, AngularDimension)
+
+          If l_ang_dim.CenterPoint <> r_ang_dim.CenterPoint Then
             Return False
           End If
-          If adim_left.DefPoint1 <> adim_right.DefPoint1 Then
+
+          If l_ang_dim.DefPoint1 <> r_ang_dim.DefPoint1 Then
             Return False
           End If
-          If adim_left.DefPoint2 <> adim_right.DefPoint2 Then
+
+          If l_ang_dim.DefPoint2 <> r_ang_dim.DefPoint2 Then
             Return False
           End If
-          If adim_left.DimlinePoint <> adim_right.DimlinePoint Then
+
+          If l_ang_dim.DimlinePoint <> r_ang_dim.DimlinePoint Then
             Return False
           End If
-          If adim_left.ArrowPoint1 <> adim_right.ArrowPoint1 Then
+
+          If l_ang_dim.ArrowPoint1 <> r_ang_dim.ArrowPoint1 Then
             Return False
           End If
-          If adim_left.ArrowPoint2 <> adim_right.ArrowPoint2 Then
+
+          If l_ang_dim.ArrowPoint2 <> r_ang_dim.ArrowPoint2 Then
             Return False
           End If
         ElseIf TypeOf left Is RadialDimension Then
-          Dim rdim_left As RadialDimension = DirectCast(left, RadialDimension)
-          Dim rdim_right As RadialDimension = DirectCast(right, RadialDimension)
-          If rdim_left.CenterPoint <> rdim_right.CenterPoint Then
+          Dim l_rad_dim As RadialDimension = DirectCast(left, RadialDimension)
+          Dim r_rad_dim As RadialDimension = DirectCast(right, RadialDimension)
+
+          If l_rad_dim.CenterPoint <> r_rad_dim.CenterPoint Then
             Return False
           End If
-          If rdim_left.RadiusPoint <> rdim_right.RadiusPoint Then
+
+          If l_rad_dim.RadiusPoint <> r_rad_dim.RadiusPoint Then
             Return False
           End If
-          If rdim_left.DimlinePoint <> rdim_right.DimlinePoint Then
+
+          If l_rad_dim.DimlinePoint <> r_rad_dim.DimlinePoint Then
             Return False
           End If
-          If rdim_left.KneePoint <> rdim_right.KneePoint Then
+
+          If l_rad_dim.KneePoint <> r_rad_dim.KneePoint Then
             Return False
           End If
         ElseIf TypeOf left Is OrdinateDimension Then
-          Dim odim_left As OrdinateDimension = DirectCast(left, OrdinateDimension)
-          Dim odim_right As OrdinateDimension = DirectCast(right, OrdinateDimension)
-          If odim_left.Direction <> odim_right.Direction Then
+          Dim l_ord_dim As OrdinateDimension = DirectCast(left, OrdinateDimension)
+          Dim r_ord_dim As OrdinateDimension = DirectCast(right, OrdinateDimension)
+
+          If l_ord_dim.Direction <> r_ord_dim.Direction Then
             Return False
           End If
-          If odim_left.DefPoint <> odim_right.DefPoint Then
+
+          If l_ord_dim.DefPoint <> r_ord_dim.DefPoint Then
             Return False
           End If
-          If odim_left.LeaderPoint <> odim_right.LeaderPoint Then
+
+          If l_ord_dim.LeaderPoint <> r_ord_dim.LeaderPoint Then
             Return False
           End If
-          If odim_left.KinkPoint1 <> odim_right.KinkPoint1 Then
+
+          If l_ord_dim.KinkPoint1 <> r_ord_dim.KinkPoint1 Then
             Return False
           End If
-          If odim_left.KinkPoint2 <> odim_right.KinkPoint2 Then
+
+          If l_ord_dim.KinkPoint2 <> r_ord_dim.KinkPoint2 Then
             Return False
           End If
-          If odim_left.KinkOffset1 <> odim_right.KinkOffset1 Then
+
+          If l_ord_dim.KinkOffset1 <> r_ord_dim.KinkOffset1 Then
             Return False
           End If
-          If odim_left.KinkOffset2 <> odim_right.KinkOffset2 Then
+
+          If l_ord_dim.KinkOffset2 <> r_ord_dim.KinkOffset2 Then
             Return False
           End If
         ElseIf TypeOf left Is Centermark Then
-          Dim cmark_left As Centermark = DirectCast(left, Centermark)
-          Dim cmark_right As Centermark = DirectCast(right, Centermark)
-          If cmark_left.Radius <> cmark_right.Radius Then
+          Dim l_cen_mark As Centermark = DirectCast(left, Centermark)
+          Dim r_cen_mark As Centermark = DirectCast(right, Centermark)
+
+          If l_cen_mark.Radius <> r_cen_mark.Radius Then
             Return False
           End If
         End If
       Else
-        ' left is not a dimension / generic annotation (probably TextEntity)
         If left.PlainTextWithFields <> right.PlainTextWithFields Then
           Return False
         End If
+
         If TypeOf left Is Leader Then
-          Dim ldrPts_left = CType(left, Leader).Points2D
-          Dim ldrPts_right = CType(right, Leader).Points2D
-          ' Leaders must match in point count and in every point, in order.
-          If ldrPts_left.Length <> ldrPts_right.Length Then Return False
-          For i As Integer = 0 To ldrPts_left.Length - 1
-            If ldrPts_left(i) <> ldrPts_right(i) Then Return False
+          Dim pts1 As Point2d() = DirectCast(left, Leader).Points2D
+          Dim pts2 As Point2d() = DirectCast(right, Leader).Points2D
+
+          ' Lengths are compared first so the indexed loop cannot run past the shorter array.
+          If pts1.Length <> pts2.Length Then
+            Return False
+          End If
+
+          For n As Integer = 0 To pts1.Length - 1
+            If pts1(n) <> pts2(n) Then
+              Return False
+            End If
           Next
         End If
-
       End If
 
-      ' Style names are compared ignoring case; two annotations without a parent style are equal
-      ' on this check.
+      ' Style names match case-insensitively, and two missing styles count as equal. The attribute
+      ' overrides must then match as well.
       If Not String.Equals(left.ParentDimensionStyle?.Name, right.ParentDimensionStyle?.Name, StringComparison.OrdinalIgnoreCase) Then
         Return False
+      Else
+        Dim a0 As ModelAnnotationStyle.Attributes = ModelAnnotationStyle.Attributes.From(left, Nothing)
+        Dim a1 As ModelAnnotationStyle.Attributes = ModelAnnotationStyle.Attributes.From(right, Nothing)
+        Return Equals(a0, a1)
       End If
-
-      Dim left_overrides = ModelAnnotationStyle.Attributes.From(left, Nothing)
-      Dim right_overrides = ModelAnnotationStyle.Attributes.From(right, Nothing)
-      Return Object.Equals(left_overrides, right_overrides)
     End Function
 
-    ''' <summary>
-    ''' Returns a unit vector perpendicular to value, or Zero when its length is below tolerance.
-    ''' For example, (3,4,0) gives (-0.8,0.6,0), and (0,0,5), which has no XY part, gives (1,0,0).
-    ''' </summary>
-    Friend Shared Function PerpVector(value As Vector3d, Optional tolerance As Double = 0.000000001) As Vector3d
-      Dim length As Double = value.Length
-      If length < tolerance Then
+    Friend Shared Function PerpVector(value As Vector3d, Optional tolerance As Double = 1.0E-9) As Vector3d
+      Dim d As Double = value.Length
+      ' Vectors shorter than the tolerance have no defined direction and give Vector3d.Zero.
+      If d < tolerance Then
         Return Vector3d.Zero
       End If
-      Dim unitized As Vector3d = value / length
-      Dim perpendicular As Vector3d
-      ' A vector with no XY part would give a zero result from the XY rule, so the XZ rule is used
-      ' instead.
-      If Vector3d.Zero.EpsilonEquals(New Vector3d(unitized.X, unitized.Y, 0), tolerance) Then
-        perpendicular = New Vector3d(value.Z, 0, -value.X)
-      Else
-        perpendicular = New Vector3d(-value.Y, value.X, 0)
-      End If
-      perpendicular.Unitize()
-      Return perpendicular
-    End Function
 
-    Public Overrides Function Write(writer As GH_IWriter) As Boolean
+      Dim unit_value As Vector3d = value / d
+      ' For a vector along Z, the XY part is near zero and the perpendicular is taken in the XZ
+      ' plane. Example: (0, 0, 5) gives (5, 0, 0), unitized (1, 0, 0). Otherwise the XY part is
+      ' turned 90° about Z: (3, 4, 0) gives (-0.8, 0.6, 0).
+      Dim perp As Vector3d = If(Vector3d.Zero.EpsilonEquals(New Vector3d(unit_value.X, unit_value.Y, 0.0), tolerance),
+        New Vector3d(value.Z, 0, -value.X),
+        New Vector3d(-value.Y, value.X, 0))
+      perp.Unitize()
+      Return perp
+    End Function
+#End Region
+
+#Region "serialization functions"
+    Public Overrides Function Write(writer As GH_IO.Serialization.GH_IWriter) As Boolean
       writer.SetGuid("RefID", m_ref_guid)
-      ' Writing changes m_value. Overrides are captured from the value before its style id is
-      ' cleared, so saved data never points into a document style table.
+
+      ' Write changes state: property overrides on the value are captured into m_overrides if none
+      ' exist yet, and the style id is detached before saving.
       If m_value IsNot Nothing AndAlso m_value.HasPropertyOverrides Then
         If m_overrides Is Nothing Then
-          m_overrides = ModelAnnotationStyle.Attributes.From(m_value, Nothing)
+          m_overrides = CType(ModelAnnotationStyle.Attributes.From(m_value, Nothing), ModelAnnotationStyle)
         End If
-        m_value.DimensionStyleId = ModelAnnotationStyle.Unset.Id
+        m_value.DimensionStyleId = ModelAnnotationStyle.Unset.Id.Value
       End If
+
       ModelData.Write(writer, "Style", m_style)
       ModelData.Write(writer, "Overrides", m_overrides)
       GH_Convert.WriteCommonObject(writer, m_value)
+
       Return True
     End Function
-    Public Overrides Function Read(reader As GH_IReader) As Boolean
-      ' Caches built from the previous value must go before it is replaced.
+
+    Public Overrides Function Read(reader As GH_IO.Serialization.GH_IReader) As Boolean
+      ' Caches are cleared first because the value, style and overrides are all replaced below.
       ClearCaches()
-      ' Data without a RefID loads as unreferenced.
+
+      ' A missing key clears the reference through the property setter.
       If Not reader.TryGetGuid("RefID", ReferenceID) Then
         ReferenceID = Guid.Empty
       End If
+
       ModelData.Read(reader, "Style", m_style)
       ModelData.Read(reader, "Overrides", m_overrides)
       GH_Convert.ReadCommonObject(reader, m_value)
-      ' A loaded value that still carries overrides is normalized the same way Write does it.
+
       If m_value IsNot Nothing AndAlso m_value.HasPropertyOverrides Then
         If m_overrides Is Nothing Then
-          m_overrides = ModelAnnotationStyle.Attributes.From(m_value, Nothing)
+          m_overrides = CType(ModelAnnotationStyle.Attributes.From(m_value, Nothing), ModelAnnotationStyle)
         End If
-        m_value.DimensionStyleId = ModelAnnotationStyle.Unset.Id
+        m_value.DimensionStyleId = ModelAnnotationStyle.Unset.Id.Value
       End If
+
       Return True
     End Function
-
-    Public ReadOnly Property ClippingBox As BoundingBox
-      Get
-        Return Me.Boundingbox
-      End Get
-    End Property
-
-    Public Sub DrawViewportMeshes(args As GH_PreviewMeshArgs) Implements IGH_PreviewData.DrawViewportMeshes
-    End Sub
-
-    Public Sub DrawViewportWires(args As GH_PreviewWireArgs) Implements IGH_PreviewData.DrawViewportWires
-      ' Rhino can only draw valid annotations
-      If m_value Is Nothing OrElse Not m_value.IsValid Then Return
-
-      Dim nullified = False
-
-      ' Check if the instance in the preview cache can still be used
-      If m_display Is Nothing Then
-        m_display = CreateDisplay(m_value, Nothing)
-        nullified = True
-        ' Invalidate cached corner points
-        m_corners = Nothing
-      End If
-
-      ' Check the active dimension style and cache its CRC
-      Dim parentDocument As RhinoDoc = args.Document?.RhinoDocument
-      Dim activeDocument As RhinoDoc = If(parentDocument, Instances.ActiveRhinoDoc)
-
-      ' With no style of its own, the annotation previews in the document's current style. The CRC
-      ' detects edits to that style, so it is reapplied only when it changes.
-      If Style Is Nothing AndAlso activeDocument IsNot Nothing Then
-        Using activeDimStyle As DimensionStyle = activeDocument.DimStyles.Current
-          Dim depCRC As UInteger = activeDimStyle.DataCRC(0)
-
-          If m_display.DimensionStyleId <> activeDimStyle.Id OrElse
-             m_parent_crc <> depCRC Then
-            m_parent_crc = depCRC
-            m_display.ParentDimensionStyle = activeDimStyle
-            If [Overrides] IsNot Nothing Then
-              m_display.SetOverrideDimStyle([Overrides].ToDimensionStyle(m_display.DimensionStyle))
-              m_display.SetOverrideDimStyle(ModelAnnotationStyle.FieldsOverrideAll(m_display.DimensionStyle))
-            End If
-            nullified = True
-            m_corners = Nothing
-          End If
-        End Using
-      End If
-
-      ' Text fields are re-evaluated only when the display was rebuilt or restyled, not on every
-      ' redraw.
-      If nullified AndAlso activeDocument IsNot Nothing Then
-        Dim dimAnnotation As Dimension = TryCast(m_display, Dimension)
-        If dimAnnotation IsNot Nothing Then
-          ' The "<>" placeholder in a dimension's text formula is replaced with the value's text
-          ' before fields are evaluated against the document.
-          Dim newTextFormula As String = dimAnnotation.TextFormula.Replace("<>", AnnotationBase.PlainTextToRtf(PlainText))
-          If Not String.IsNullOrWhiteSpace(newTextFormula) Then
-            Dim text As String = newTextFormula
-            ' If field formatting fails, the displayed text stays as it was.
-            If TextFields.TryFormat(newTextFormula, activeDocument, text) Then
-              m_display.SetRichText(text, m_display.ParentDimensionStyle)
-            End If
-          End If
-        Else
-          Dim newTextFormula As String = m_display.RichText
-          If Not String.IsNullOrWhiteSpace(newTextFormula) Then
-            Dim text As String = newTextFormula
-            If TextFields.TryFormat(newTextFormula, activeDocument, text) Then
-              m_display.SetRichText(text, m_display.DimensionStyle)
-            End If
-          End If
-        End If
-      End If
-      ' Draw the annotation
-      args.Pipeline.DrawAnnotation(m_display, args.Color)
-    End Sub
-
-    Friend Function CreateDisplay(annotation As AnnotationBase, document As RhinoDoc) As AnnotationBase
-      Dim doc = document
-      Dim new_annotation = DirectCast(annotation.DuplicateShallow(), AnnotationBase)
-      new_annotation.DimensionStyleId = ModelAnnotationStyle.Unset.Id
-      If Style Is Nothing Then
-        ' The predicate is true only when a document is given. Without one, no fields come from a
-        ' current style.
-        new_annotation.SetOverrideDimStyle(ModelAnnotationStyle.FieldsCopy(doc?.DimStyles.Current, annotation.DimensionStyle, Function(f) doc IsNot Nothing))
-      Else
-        new_annotation.SetOverrideDimStyle(Style.ToDimensionStyle(new_annotation.DimensionStyle))
-      End If
-      ' Overrides are applied last, so they win over both the style and the document's current
-      ' style.
-      If [Overrides] IsNot Nothing Then
-        new_annotation.SetOverrideDimStyle([Overrides].ToDimensionStyle(new_annotation.DimensionStyle))
-      End If
-      If TypeOf new_annotation Is Dimension Then
-        ' Rhino usually updates dimension text based on changes in style but its not happening. Probably due to some flag in drawDimension is not set.
-        ' Until Rhino figures out the issue with their flags, we can do this to update the dimension text. RH-69933
-        DirectCast(new_annotation, Dimension).UpdateDimensionText(new_annotation.DimensionStyle, If(doc?.ModelUnits, Rhino.LengthUnit.Millimeters))
-      End If
-      Dim valueText As String = Nothing
-      ' Fields are evaluated against the given document, or the active one; on failure the copied
-      ' text is kept.
-      If TextFields.TryFormat(annotation.RichText, If(doc, Instances.ActiveRhinoDoc), valueText) Then
-        new_annotation.RichText = valueText
-      End If
-      new_annotation.Font = new_annotation.Font
-      Return new_annotation
-    End Function
-    Function BakeGeometry(doc As RhinoDoc, att As ObjectAttributes, ByRef obj_guid As Guid) As Boolean Implements IGH_BakeAwareData.BakeGeometry
-      If m_value Is Nothing Then Return False
-
-      ' An invalid annotation is baked only if the user agrees.
-      If Not IsValid AndAlso Not CentralSettings.UserOkayWithBakingInvalidObject(TypeName.ToLowerInvariant()) Then Return False
-
-      Dim context = Rhinoceros.PushContentContext.Bake.Content(doc, att)
-      Dim geometry As GeometryBase = Nothing
-
-      If Not Me.PushGeometry(context, geometry) Then Return False
-      obj_guid = doc.Objects.Add(geometry, att)
-      ' Objects.Add returns Guid.Empty when the object was not added.
-      Return obj_guid <> Guid.Empty
-    End Function
-
-    Private Function PushGeometry(context As PushContentContext, <System.Runtime.InteropServices.Out> ByRef geometry As GeometryBase) As Boolean Implements IGH_PushAwareContentGeometry.PushGeometry
-      If m_value Is Nothing Then Return False
-      ' The style must resolve in the target context; without it nothing is pushed.
-      Dim dimStyle As DimensionStyle = ModelAnnotationStyle.PushReference(context, m_style)
-      If dimStyle Is Nothing Then Return False
-      geometry = DuplicateValue(dimStyle)
-      Dim arrows As AnnotationArrowSettings = [Overrides]?.ArrowSettings
-      If arrows IsNot Nothing Then
-        Dim userBlock As Boolean?
-        userBlock = If(arrows.Arrow1?.ArrowType.HasValue, arrows.Arrow1?.ArrowType.Value = DimensionStyle.ArrowType.UserBlock, False)
-        ' Only a user-block arrow with a block set needs its block definition pushed. If that push
-        ' fails, the whole push fails.
-        If userBlock Is Nothing OrElse userBlock Then
-          If arrows.Arrow1?.ArrowBlock IsNot Nothing AndAlso
-            userBlock IsNot Nothing Then
-            Dim block As InstanceDefinition = Model.ModelInstanceDefinition.PushReference(context, arrows.Arrow1?.ArrowBlock)
-            If block Is Nothing Then
-              Return False
-            End If
-            ' The id of the pushed definition replaces the block id in the pushed style.
-            DirectCast(geometry, AnnotationBase).DimensionStyle.ArrowBlockId1 = block.Id
-          End If
-        End If
-        userBlock = If(arrows.Arrow2?.ArrowType.HasValue, arrows.Arrow2?.ArrowType.Value = DimensionStyle.ArrowType.UserBlock, False)
-        If userBlock Is Nothing OrElse userBlock Then
-          If arrows.Arrow2?.ArrowBlock IsNot Nothing AndAlso
-            userBlock IsNot Nothing Then
-            Dim block As InstanceDefinition = Model.ModelInstanceDefinition.PushReference(context, arrows.Arrow2?.ArrowBlock)
-            If block Is Nothing Then
-              Return False
-            End If
-            DirectCast(geometry, AnnotationBase).DimensionStyle.ArrowBlockId2 = block.Id
-          End If
-        End If
-        userBlock = If(arrows.LeaderArrow?.ArrowType.HasValue, arrows.LeaderArrow?.ArrowType.Value = DimensionStyle.ArrowType.UserBlock, False)
-        If userBlock Is Nothing OrElse userBlock Then
-          If arrows.LeaderArrow?.ArrowBlock IsNot Nothing AndAlso
-             userBlock IsNot Nothing Then
-            Dim block As InstanceDefinition = Model.ModelInstanceDefinition.PushReference(context, arrows.LeaderArrow?.ArrowBlock)
-            If block Is Nothing Then
-              Return False
-            End If
-            DirectCast(geometry, AnnotationBase).DimensionStyle.LeaderArrowBlockId = block.Id
-          End If
-        End If
-      End If
-      Return geometry IsNot Nothing
-    End Function
-
 #End Region
 
 #Region "Variable definition"
@@ -744,17 +676,217 @@ Namespace Grasshopper.Kernel.Types
     Private m_style As ModelAnnotationStyle
 #End Region
 
-#Region "Grasshopper properties"
+#Region "preview / display functions"
+    Private m_clipping_box As BoundingBox?
+    Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
+      Get
+        If Not m_clipping_box.HasValue Then
+          ' Unlike Corners, this uses the display annotation's own box without exploding it.
+          Using annotation As AnnotationBase = CreateDisplay(m_value, Instances.ActiveRhinoDoc)
+            Dim to_plane As Transform = Rhino.Geometry.Transform.ChangeBasis(Plane.WorldXY, m_value.Plane)
+            annotation.Transform(to_plane)
+            Dim box As BoundingBox = annotation.GetBoundingBox(True)
+
+            Dim from_plane As Transform = Rhino.Geometry.Transform.ChangeBasis(m_value.Plane, Plane.WorldXY)
+            Dim scale_transform As Transform = Rhino.Geometry.Transform.Scale(Point3d.Origin, If([Overrides]?.DimensionScale, 1.0))
+            Dim corners As Point3d() = If(box.IsValid, box.GetCorners().Select(Function(x) from_plane * scale_transform * x).ToArray(), Array.Empty(Of Point3d)())
+            m_clipping_box = If(corners.Length = 0, EmptyBoundingBox, New BoundingBox(corners))
+          End Using
+        End If
+
+        Return m_clipping_box.Value
+      End Get
+    End Property
+
+    Public Sub DrawViewportMeshes(args As GH_PreviewMeshArgs) Implements IGH_PreviewData.DrawViewportMeshes
+    End Sub
+
+    Public Sub DrawViewportWires(args As GH_PreviewWireArgs) Implements IGH_PreviewData.DrawViewportWires
+      If m_value Is Nothing OrElse Not m_value.IsValid Then
+        Return
+      End If
+
+      Dim dirty As Boolean = False
+      If m_display Is Nothing Then
+        m_display = CreateDisplay(m_value, Nothing)
+        dirty = True
+        m_clipping_box = Nothing
+        m_corners = Nothing
+      End If
+
+      Dim document As RhinoDoc = If(args.Document?.RhinoDocument, Instances.ActiveRhinoDoc)
+
+      ' If there is no Style override, use current document as reference.
+      If Style Is Nothing AndAlso document IsNot Nothing Then
+        Using current_ds As DimensionStyle = document.DimStyles.Current
+          Dim current_crc As UInteger = current_ds.DataCRC(0UI)
+          If m_display.DimensionStyleId <> current_ds.Id OrElse m_parent_crc <> current_crc Then
+            m_parent_crc = current_crc
+            m_display.ParentDimensionStyle = current_ds
+            If [Overrides] IsNot Nothing Then
+              m_display.SetOverrideDimStyle([Overrides].ToDimensionStyle(m_display.DimensionStyle))
+              m_display.SetOverrideDimStyle(ModelAnnotationStyle.FieldsOverrideAll(m_display.DimensionStyle))
+            End If
+            dirty = True
+            m_clipping_box = Nothing
+            m_corners = Nothing
+          End If
+        End Using
+      End If
+
+      ' Fields are evaluated again only when the display was rebuilt or the style changed, not on
+      ' every frame.
+      If dirty AndAlso document IsNot Nothing Then
+        Dim d As Dimension = TryCast(m_display, Dimension)
+        If d IsNot Nothing Then
+          ' The "<>" in a dimension's text formula is replaced with this item's plain text before
+          ' the fields are formatted.
+          Dim formula As String = d.TextFormula.Replace("<>", AnnotationBase.PlainTextToRtf(PlainText))
+          If Not String.IsNullOrWhiteSpace(formula) Then
+            Dim text As String = Nothing
+            If TextFields.TryFormat(formula, document, text) Then
+              m_display.SetRichText(text, m_display.ParentDimensionStyle)
+            End If
+          End If
+        Else
+          Dim text As String = m_display.RichText
+          If Not String.IsNullOrWhiteSpace(text) Then
+            Dim a_text As String = Nothing
+            If TextFields.TryFormat(text, document, a_text) Then
+              m_display.SetRichText(a_text, m_display.DimensionStyle)
+            End If
+          End If
+        End If
+      End If
+
+      args.Pipeline.DrawAnnotation(m_display, args.Color)
+    End Sub
+#End Region
+
+    Friend Function CreateDisplay(annotation As AnnotationBase, document As RhinoDoc) As AnnotationBase
+      Dim display As AnnotationBase = CType(annotation.DuplicateShallow(), AnnotationBase)
+
+      display.DimensionStyleId = ModelAnnotationStyle.Unset.Id.Value
+
+      ' Without a Style, fields come from the document's current style. The overrides are applied
+      ' after the style so that they take precedence.
+      If Style Is Nothing Then
+        ' Copy annotation overrides
+        display.SetOverrideDimStyle(ModelAnnotationStyle.FieldsCopy(document?.DimStyles.Current, annotation.DimensionStyle, Function(field) document IsNot Nothing))
+      Else
+        display.SetOverrideDimStyle(Style.ToDimensionStyle(display.DimensionStyle))
+      End If
+
+      ' Overrides
+      If [Overrides] IsNot Nothing Then
+        display.SetOverrideDimStyle([Overrides].ToDimensionStyle(display.DimensionStyle))
+      End If
+
+      ' Update dimensions
+      If TypeOf display Is Dimension Then
+        Dim dim_item As Dimension = DirectCast(display, Dimension)
+        ' With no document, dimension text is measured in millimetres.
+        dim_item.UpdateDimensionText(dim_item.DimensionStyle, If(document?.ModelUnits, LengthUnit.Millimeters))
+      End If
+
+      Dim format_text As String = Nothing
+      ' Fields are formatted against the given document, or else the active one. If formatting
+      ' fails, the raw rich text is kept.
+      If TextFields.TryFormat(annotation.RichText, If(document, Instances.ActiveRhinoDoc), format_text) Then
+        display.RichText = format_text
+      End If
+
+      ' Fix font, so sub annotations get the correct font too.
+      display.Font = display.Font
+
+      Return display
+    End Function
+
+    Public Function BakeGeometry(doc As RhinoDoc, att As ObjectAttributes, ByRef obj_guid As Guid) As Boolean Implements IGH_BakeAwareData.BakeGeometry
+      ' Abort if value is null or invalid and user is unwilling to deal with it.
+      If m_value Is Nothing OrElse (Not IsValid AndAlso Not CentralSettings.UserOkayWithBakingInvalidObject(TypeName.ToLowerInvariant())) Then
+        Return False
+      End If
+
+      Dim context As PushContentContext = PushContentContext.Bake.Content(doc, att)
+
+      Dim geometry As GeometryBase = Nothing
+      If Not PushGeometry(context, geometry) Then
+        Return False
+      End If
+
+      ' Objects.Add returns Guid.Empty on failure, which becomes the False result.
+      obj_guid = doc.Objects.Add(geometry, att)
+
+      Return obj_guid <> Guid.Empty
+    End Function
+
+    Private Function PushGeometry(context As PushContentContext, <Out> ByRef geometry As GeometryBase) As Boolean Implements IGH_PushAwareContentGeometry.PushGeometry
+      If m_value Is Nothing Then
+        Return False
+      End If
+
+      ' The style must first exist in the target document. Without m_style, or when pushing it
+      ' fails, nothing is baked.
+      Dim style As DimensionStyle = ModelAnnotationStyle.PushReference(context, m_style)
+      If style Is Nothing Then
+        Return False
+      End If
+
+      geometry = DuplicateValue(style)
+
+      ' Check for block references.
+      Dim settings As AnnotationArrowSettings = [Overrides]?.ArrowSettings
+      If settings IsNot Nothing Then
+        ' User-block arrows need their block definitions pushed into the target document, and
+        ' their new ids written into the copy's style. A failed block push aborts the whole push.
+        ' The HasValue test keeps Value from being read on an empty nullable.
+        If If(settings.Arrow1?.ArrowType.HasValue, False) AndAlso settings.Arrow1?.ArrowType.Value = DimensionStyle.ArrowType.UserBlock Then
+          If settings.Arrow1?.ArrowBlock IsNot Nothing Then
+            Dim push As InstanceDefinition = ModelInstanceDefinition.PushReference(context, settings.Arrow1?.ArrowBlock)
+            If push Is Nothing Then
+              Return False
+            End If
+
+            DirectCast(geometry, AnnotationBase).DimensionStyle.ArrowBlockId1 = push.Id
+          End If
+        End If
+
+        If If(settings.Arrow2?.ArrowType.HasValue, False) AndAlso settings.Arrow2?.ArrowType.Value = DimensionStyle.ArrowType.UserBlock Then
+          If settings.Arrow2?.ArrowBlock IsNot Nothing Then
+            Dim push As InstanceDefinition = ModelInstanceDefinition.PushReference(context, settings.Arrow2?.ArrowBlock)
+            If push Is Nothing Then
+              Return False
+            End If
+
+            DirectCast(geometry, AnnotationBase).DimensionStyle.ArrowBlockId2 = push.Id
+          End If
+        End If
+
+        If If(settings.LeaderArrow?.ArrowType.HasValue, False) AndAlso settings.LeaderArrow?.ArrowType.Value = DimensionStyle.ArrowType.UserBlock Then
+          If settings.LeaderArrow?.ArrowBlock IsNot Nothing Then
+            Dim push As InstanceDefinition = ModelInstanceDefinition.PushReference(context, settings.LeaderArrow?.ArrowBlock)
+            If push Is Nothing Then
+              Return False
+            End If
+
+            DirectCast(geometry, AnnotationBase).DimensionStyle.LeaderArrowBlockId = push.Id
+          End If
+        End If
+      End If
+
+      Return geometry IsNot Nothing
+    End Function
+
     Public Overrides Function ScriptVariable() As Object
-      ' Scripts receive a detached copy with the style and overrides applied.
+      ' The script copy gets the stored style as its parent, or an unset style id when there is
+      ' none.
       Return DuplicateValue(m_style?.ToDimensionStyle(Nothing))
     End Function
+
     Public Overrides Function EmitProxy() As IGH_GooProxy
       Return New GH_AnnotationBaseProxy(Of GH_AnnotationBase)(Me)
     End Function
-#End Region
-
-#Region "Member Proxy"
 
     Public Class GH_AnnotationBaseProxy(Of T As GH_AnnotationBase)
       Inherits GH_GooProxy(Of T)
@@ -766,19 +898,18 @@ Namespace Grasshopper.Kernel.Types
       <Description("Object ID of referenced annotation")>
       <Category("Reference")>
       <DisplayName("Object ID")>
-      <RefreshPropertiesAttribute(RefreshProperties.All)>
+      <RefreshProperties(RefreshProperties.All)>
       Public Property ObjectID As String
         Get
           If Owner.IsReferencedGeometry Then
-            Return $"{Owner.ReferenceID}"
+            Return String.Format("{0}", Owner.ReferenceID)
           Else
             Return "none"
           End If
         End Get
         Set(value As String)
-          ' Only referenced annotations can be retargeted. A string that is not a GUID throws
-          ' before assignment, so the reference stays unchanged.
           If Owner.IsReferencedGeometry Then
+            ' Strings that are not valid GUIDs are ignored. Only referenced items accept a new id.
             Try
               Dim id As New Guid(value)
               Owner.ReferenceID = id
@@ -795,16 +926,28 @@ Namespace Grasshopper.Kernel.Types
       <Category("Style")>
       Public ReadOnly Property AnnotationStyle As String
         Get
-          Return If(Owner.IsValid, CStr(Owner.Style?.Path), String.Empty)
+          If Not Owner.IsValid Then
+            Return String.Empty
+          End If
+          ' Invalid items show an empty string, while valid items without a style show Nothing.
+          Dim path As ModelContentName? = Owner.Style?.Path
+          If Not path.HasValue Then
+            Return Nothing
+          End If
+          Return CType(path.Value, String)
         End Get
       End Property
 
       <DisplayName("Annotation Type")>
       <Description("Annotation Type")>
       <Category("Style")>
-      Public ReadOnly Property AnnotationType As Rhino.Geometry.AnnotationType
+      Public ReadOnly Property AnnotationType As AnnotationType
         Get
-          Return If(Owner.IsValid, Owner.Value.AnnotationType, Rhino.Geometry.AnnotationType.Unset)
+          If Not Owner.IsValid Then
+            Return Rhino.Geometry.AnnotationType.Unset
+          End If
+
+          Return Owner.Value.AnnotationType
         End Get
       End Property
 
@@ -812,14 +955,14 @@ Namespace Grasshopper.Kernel.Types
       <Category("Geometry")>
       Public ReadOnly Property PlainText As String
         Get
-          Return If(Owner.IsValid, Owner.PlainText, String.Empty)
+          If Not Owner.IsValid Then
+            Return String.Empty
+          End If
+
+          Return Owner.PlainText
         End Get
       End Property
-
     End Class
-
-#End Region
-
   End Class
 
 End Namespace

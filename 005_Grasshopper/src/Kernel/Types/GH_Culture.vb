@@ -1,217 +1,248 @@
+Imports Grasshopper.Kernel.Types.Transforms
+Imports Rhino.Geometry
+Imports System.Runtime.InteropServices
+Imports Grasshopper.Kernel.Parameters
+Imports GH_IO.Types
+Imports GH_IO.Serialization
+Imports Grasshopper.GUI
 Imports System.Globalization
+Imports System.Drawing
 Imports System.ComponentModel
 
-Imports Grasshopper.Kernel
-Imports GH_IO.Serialization
-
 Namespace Grasshopper.Kernel.Types
+''' <summary>
+''' Represents culture in Grasshopper
+''' </summary>
+Public Class GH_Culture
+  Inherits GH_Goo(Of CultureInfo)
+
+#Region "constructors"
   ''' <summary>
-  ''' Wraps a CultureInfo. Nothing is allowed and counts as invalid.
+  ''' Default constructor
   ''' </summary>
-  Public Class GH_Culture
-    Inherits GH_Goo(Of CultureInfo)
-
-    Public Sub New()
-      MyBase.New(CultureInfo.InvariantCulture)
-    End Sub
-    Public Sub New(culture As CultureInfo)
-      If (culture Is Nothing) Then Return
-      ' Stores a clone, so later changes the caller makes to a writable CultureInfo do not reach
-      ' this value.
-      culture = CType(culture.Clone(), CultureInfo)
-      Value = culture
-    End Sub
-    Public Sub New(other As GH_Culture)
-      ' Goes through the cloning constructor, so duplicates never share one CultureInfo instance.
-      Me.New(other.Value)
-    End Sub
-    Public Overrides Function Duplicate() As IGH_Goo
-      Return DuplicateCulture()
-    End Function
-    Public Function DuplicateCulture() As GH_Culture
-      Return New GH_Culture(Me)
-    End Function
-
-    Public Overrides ReadOnly Property IsValid As Boolean
-      Get
-        Return (Value IsNot Nothing)
-      End Get
-    End Property
-
-    Public Overrides Function ToString() As String
-      If (Value Is Nothing) Then Return "Null Culture"
-      ' Compares by LCID, so any invariant instance displays as "Invariant".
-      If (Value.LCID = CultureInfo.InvariantCulture.LCID) Then Return "Invariant"
-      Return Value.EnglishName
-    End Function
-
-    Public Overrides ReadOnly Property TypeDescription As String
-      Get
-        Return "A set of data describing a specific culture or locale."
-      End Get
-    End Property
-    Public Overrides ReadOnly Property TypeName As String
-      Get
-        Return "Culture"
-      End Get
-    End Property
-
-#Region " Value Access "
-
-    Public Overrides Function ScriptVariable() As Object
-      If (Value Is Nothing) Then Return Nothing
-      ' Scripts receive a clone, not the stored instance.
-      Return Value.Clone()
-    End Function
-
+  Public Sub New()
+  End Sub
+  ''' <summary>
+  ''' Duplicating constructor
+  ''' </summary>
+  ''' <param name="culture"></param>
+  Public Sub New(culture As GH_Culture)
+    MyBase.New(culture)
+    ' Rebuilt from the LCID so the copy never holds the same CultureInfo instance as the source;
+    ' the source must carry a value.
+    m_value = New CultureInfo(culture.m_value.LCID)
+  End Sub
+  ''' <summary>
+  ''' Value constructor
+  ''' </summary>
+  ''' <param name="culture"></param>
+  Public Sub New(culture As CultureInfo)
+    ' The caller's CultureInfo is not kept; only its LCID is used to build a fresh instance.
+    MyBase.New(New CultureInfo(culture.LCID))
+  End Sub
 #End Region
 
-#Region " Casting "
-
-    Public Overrides Function CastFrom(source As Object) As Boolean
-      Return GH_Convert.ToCulture(source, m_value, GH_Conversion.Both)
-    End Function
-    Public Overrides Function CastTo(Of T)(ByRef target As T) As Boolean
-
-      Dim type As Type = GetType(T)
-      If (type.IsAssignableFrom(GetType(CultureInfo))) Then
-        Dim temp As Object = CType(m_value, Object)
-        target = CType(temp, T)
-        Return True
-      End If
-      If (type.IsAssignableFrom(GH_TypeLib.t_string)) Then
-        ' Casting to text yields the display name from ToString, not the culture code.
-        Dim temp As Object = ToString()
-        target = CType(temp, T)
-        Return True
-      End If
-      If (type.IsAssignableFrom(GH_TypeLib.t_int32)) Then
-        Dim temp As Object = Nothing
-        If (Value Is Nothing) Then
-          ' -1 stands for a missing culture. The proxy's LCID getter uses the same value.
-          temp = -1
-        Else
-          temp = Value.LCID
-        End If
-        target = CType(temp, T)
-        Return True
-      End If
-
-      Return False
-    End Function
-
+#Region "properties"
+  ''' <summary>
+  ''' Gets the duplicate of this instance. The duplicate shares no memory references with the original.
+  ''' </summary>
+  Public Overrides Function Duplicate() As IGH_Goo
+    Return New GH_Culture(Me)
+  End Function
+  ''' <summary>
+  ''' Create a duplicate of the culture in this holder, if any.
+  ''' </summary>
+  ''' <returns>A Culture if any exists, Nothing otherwise.</returns>
+  Public Function DuplicateCulture() As GH_Culture
+    Return CType(Duplicate(), GH_Culture)
+  End Function
+  ''' <summary>
+  ''' Retrieves the current value carried by this object.
+  ''' </summary>
+  Public Overrides ReadOnly Property IsValid() As Boolean
+    Get
+      Return True
+    End Get
+  End Property
+  ''' <summary>
+  ''' Returns a textual representation of the value carried by this container.
+  ''' </summary>
+  ''' <returns>The string that describes this instance.</returns>
+  Public Overrides Function ToString() As String
+    Return Value.ToString()
+  End Function
+  ''' <summary>
+  ''' Gets a short but descriptive overview of what type of input should be associated with this data.
+  ''' </summary>
+  Public Overrides ReadOnly Property TypeDescription() As String
+    Get
+      Return "Represents a culture information object"
+    End Get
+  End Property
+  ''' <summary>
+  ''' Gets the full type name of this object instance. Typically this name is based on the class name.
+  ''' </summary>
+  Public Overrides ReadOnly Property TypeName() As String
+    Get
+      Return "Culture"
+    End Get
+  End Property
 #End Region
 
-#Region "IO methods"
-    Public Overrides Function Write(ByVal writer As GH_IWriter) As Boolean
-      ' A null culture writes no LCID. Read then falls back to the invariant culture, so null does
-      ' not survive a save and load.
-      If Value IsNot Nothing Then
-        writer.SetInt32("LCID", Value.LCID)
-      End If
+#Region "input and casting"
+  Public Overrides Function ScriptVariable() As Object
+    Return MyBase.ScriptVariable()
+  End Function
+  ''' <summary>
+  ''' Attempt to cast the provided object to a value of type Culture.
+  ''' </summary>
+  ''' <param name="source"></param>
+  ''' <returns></returns>
+  Public Overrides Function CastFrom(source As Object) As Boolean
+    If (source Is Nothing) Then Return False
+    ' Only an exact CultureInfo type matches here; subclasses fall through to the string
+    ' conversion below.
+    If (source.GetType() Is GetType(CultureInfo)) Then
+      Value = CType(source, CultureInfo)
+      Return True
+    End If
+    Dim cultureStr As String = Nothing
+    If GH_Convert.ToString(source, cultureStr, GH_Conversion.Both) Then
+      ' CultureInfo(String) expects a culture name such as "en-US", so an English display name can
+      ' only succeed here, when it equals the name of the current value.
+      If Value IsNot Nothing AndAlso String.Equals(Value.EnglishName, cultureStr) Then Return True
+
+      ' Unknown culture names make the constructor throw; the exception is swallowed and the cast
+      ' reports False.
+      Try
+        Value = New CultureInfo(cultureStr)
+        Return True
+      Catch
+
+      End Try
+    End If
+
+    Return False
+  End Function
+  ''' <summary>
+  ''' Attempt to cast this object to the target type.
+  ''' </summary>
+  ''' <param name="target">The address of the target object.</param>
+  ''' <returns>True on success, False on failure.</returns>
+  Public Overrides Function CastTo(Of Q)(ByRef target As Q) As Boolean
+    ' Succeeds for CultureInfo and Object targets and hands out the held instance itself.
+    If (GetType(Q).IsAssignableFrom(GetType(CultureInfo))) Then
+      target = CType(CType(Value, [Object]), Q)
+      Return True
+    End If
+
+    Return False
+  End Function
+#End Region
+
+#Region "serialisation"
+  ''' <summary>
+  ''' Serialization support method.
+  ''' </summary>
+  Public Overrides Function Write(writer As GH_IWriter) As Boolean
+    Dim cc As GH_Chunk = writer.CreateChunk("Culture")
+    ' Only the LCID is stored, so any customisation made to the held CultureInfo is not written.
+    cc.SetInt32("LCID", Value.LCID)
+    Return True
+  End Function
+  ''' <summary>
+  ''' Deserialization support method.
+  ''' </summary>
+  Public Overrides Function Read(reader As GH_IReader) As Boolean
+    Dim cc As GH_Chunk = reader.FindChunk("Culture")
+    ' The CultureInfo constructor throws for an LCID the system doesn't support.
+    Value = New CultureInfo(cc.GetInt32("LCID"))
+    Return True
+  End Function
+#End Region
+
+#Region "proxy"
+
+  Public Overrides Function EmitProxy() As IGH_GooProxy
+    Return New GH_Proxy(Me)
+  End Function
+
+  Private Class GH_Proxy
+    Inherits GH_GooProxy(Of GH_Culture)
+    Public Sub New(item As GH_Culture)
+      MyBase.New(item)
+    End Sub
+
+    Public Overrides ReadOnly Property IsParsable() As Boolean
+      Get
+        Return True
+      End Get
+    End Property
+
+    Public Overrides Function FromString(input As String) As Boolean
+      Dim item As CultureInfo
+      Try
+        ' An unknown name throws; that is reported as a failed parse and leaves the item
+        ' unchanged.
+        item = New CultureInfo(input)
+      Catch
+        Return False
+      End Try
+      If item Is Nothing Then Return False
+      Owner.Value = item
       Return True
     End Function
-    Public Overrides Function Read(ByVal reader As GH_IReader) As Boolean
-      ' The invariant culture is set first. A missing key, or an LCID that CultureInfo rejects,
-      ' therefore leaves Invariant.
-      Value = CultureInfo.InvariantCulture
-      If (reader.ItemExists("LCID")) Then
-        Dim lcid As Integer = reader.GetInt32("LCID")
-        Try
-          Value = New CultureInfo(lcid)
-        Catch ex As Exception
 
-        End Try
-      End If
-      Return True
-    End Function
-#End Region
+    <Category("Format"),
+     Description("Decimal notation"),
+     DisplayName("LCID")>
+    Public Property LCID() As Integer
+      Get
+        Return Owner.Value.LCID
+      End Get
+      Set(ByVal value As Integer)
+        ' An unsupported LCID makes the CultureInfo constructor throw out of this setter.
+        Owner.Value = New CultureInfo(value)
+      End Set
+    End Property
 
-    Public Overrides Function EmitProxy() As IGH_GooProxy
-      Return New GH_Proxy(Me)
-    End Function
+    <Category("Details"),
+     Description("The calendar used by this culture"),
+     DisplayName("Calendar")>
+    Public ReadOnly Property Calendar() As String
+      Get
+        ' Calendar does not override ToString, so this shows the type name, e.g.
+        ' "System.Globalization.GregorianCalendar".
+        Return Owner.Value.Calendar.ToString()
+      End Get
+    End Property
 
-    Private Class GH_Proxy
-      Inherits GH_GooProxy(Of GH_Culture)
+    <Category("Details"),
+     Description("The name of this culture in English"),
+     DisplayName("English name")>
+    Public ReadOnly Property EnglishName() As String
+      Get
+        Return Owner.Value.EnglishName
+      End Get
+    End Property
 
-      Sub New(value As GH_Culture)
-        MyBase.New(value)
-        ' The proxy starts out valid. A failed FromString clears the owner's value and marks the
-        ' proxy invalid.
-        m_valid = True
-      End Sub
+    <Category("Details"),
+     Description("The name of this culture in the local language"),
+     DisplayName("Native name)")>
+    Public ReadOnly Property NativeName() As String
+      Get
+        Return Owner.Value.NativeName
+      End Get
+    End Property
 
-      Public Overrides ReadOnly Property IsParsable As Boolean
-        Get
-          Return True
-        End Get
-      End Property
-      Public Overrides Function FromString(in_ As String) As Boolean
-        Dim culture As CultureInfo = Nothing
-        If GH_Convert.ToCulture(in_, culture, GH_Conversion.Secondary) Then
-          m_valid = True
-          Owner.Value = culture
-        Else
-          m_valid = False
-          Owner.Value = Nothing
-        End If
-        Return m_valid
-      End Function
+    Public Overrides ReadOnly Property Valid As Boolean
+      Get
+        Return Owner.IsValid
+      End Get
+    End Property
 
-      <Description("Decimal notation")>
-      <Category("Format")>
-      <DisplayName("LCID")>
-      Public Property LCID As Integer
-        Get
-          If (Owner.Value Is Nothing) Then Return -1
-          Return Owner.Value.LCID
-        End Get
-        Set(value As Integer)
-          ' An LCID that CultureInfo rejects leaves the current value unchanged.
-          Try
-            Dim temp As New CultureInfo(value)
-            Owner.Value = temp
-          Catch ex As Exception
-
-          End Try
-        End Set
-      End Property
-
-      <Description("The calendar used by this culture")>
-      <Category("Details")>
-      <DisplayName("Calendar")>
-      Public ReadOnly Property Calendar As String
-        Get
-          If (Owner.Value Is Nothing) Then Return String.Empty
-          Return Owner.Value.Calendar.ToString()
-        End Get
-      End Property
-
-      <Description("The name of this culture in English")>
-      <Category("Details")>
-      <DisplayName("English name")>
-      Public ReadOnly Property EnglishName As String
-        Get
-          If (Owner.Value Is Nothing) Then Return String.Empty
-          Return Owner.Value.EnglishName
-        End Get
-      End Property
-
-      <Description("The name of this culture in the local language")>
-      <Category("Details")>
-      <DisplayName("Native name)")>
-      Public ReadOnly Property NativeName As String
-        Get
-          If (Owner.Value Is Nothing) Then Return String.Empty
-          Return Owner.Value.NativeName
-        End Get
-      End Property
-
-      Public Overrides ReadOnly Property Valid() As Boolean
-        Get
-          Return m_valid
-        End Get
-      End Property
-    End Class
   End Class
+
+#End Region
+End Class
 End Namespace

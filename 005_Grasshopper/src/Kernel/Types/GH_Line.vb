@@ -1,279 +1,346 @@
-Imports System.Drawing
+Imports Rhino
+Imports Rhino.Geometry
+Imports Rhino.DocObjects
+Imports GH_IO.Serialization
 Imports System.ComponentModel
 
-
-Imports Grasshopper.Kernel.Types
-Imports Grasshopper.Kernel
-Imports Grasshopper.Kernel.Parameters
-Imports GH_IO.Serialization
-Imports GH_IO.Types
-Imports Grasshopper.Kernel.Special
-Imports Grasshopper.Getters
-
 Namespace Grasshopper.Kernel.Types
+
+
   ''' <summary>
-  ''' Represents a <see cref="Rhino.Geometry.Line"/> object as an instance of <see cref="IGH_Goo"/>.
+  ''' Represents a geometric line goo wrapper.
   ''' </summary>
   Public Class GH_Line
-    Inherits GH_GeometricGoo(Of Rhino.Geometry.Line)
+    Inherits GH_GeometricGoo(Of Line)
     Implements IGH_BakeAwareData, IGH_PreviewData
 
-    Public Class GH_LineProxy
-      Inherits GH_GooProxy(Of GH_Line)
-      Public Sub New(nOwner As GH_Line)
-        MyBase.New(nOwner)
-      End Sub
-      ''' <summary>
-      ''' The editor is faded out while the user picks a line, and Finally restores it even if
-      ''' picking throws. A Nothing result, as on cancel, leaves the value unchanged.
-      ''' </summary>
-      Public Overrides Sub Construct()
-        Try
-          Instances.DocumentEditorFadeOut()
-          Dim line = GH_LineGetter.GetLine()
-
-          If line IsNot Nothing Then
-            Owner.Value = line.Value
-          End If
-        Finally
-          Instances.DocumentEditorFadeIn()
-        End Try
-      End Sub
-
-      <Description("X-component at start of line"), Category("Start"), DisplayName("X"), RefreshProperties(RefreshProperties.All)>
-      Public Property Ax As String
-        Get
-          Return NumberToString(Owner.m_value.FromX)
-        End Get
-        Set(value As String)
-          Dim x As Double = StringToNumber(value)
-          ' Input that is not a valid number is ignored, and the coordinate keeps its previous
-          ' value.
-          If Rhino.RhinoMath.IsValidDouble(x) Then Owner.m_value.FromX = x
-        End Set
-      End Property
-
-      <Description("Y-component at start of line"), Category("Start"), DisplayName("Y"), RefreshProperties(RefreshProperties.All)>
-      Public Property Ay As String
-        Get
-          Return NumberToString(Owner.m_value.FromY)
-        End Get
-        Set(value As String)
-          Dim y As Double = StringToNumber(value)
-          If Rhino.RhinoMath.IsValidDouble(y) Then Owner.m_value.FromY = y
-        End Set
-      End Property
-
-      <Description("Z-component at start of line"), Category("Start"), DisplayName("Z"), RefreshProperties(RefreshProperties.All)>
-      Public Property Az As String
-        Get
-          Return NumberToString(Owner.m_value.FromZ)
-        End Get
-        Set(value As String)
-          Dim z As Double = StringToNumber(value)
-          If Rhino.RhinoMath.IsValidDouble(z) Then Owner.m_value.FromZ = z
-        End Set
-      End Property
-
-      <Description("X-component at end of line"), Category("End"), DisplayName("X"), RefreshProperties(RefreshProperties.All)>
-      Public Property Bx As String
-        Get
-          Return NumberToString(Owner.m_value.ToX)
-        End Get
-        Set(value As String)
-          Dim x As Double = StringToNumber(value)
-          If Rhino.RhinoMath.IsValidDouble(x) Then Owner.m_value.ToX = x
-        End Set
-      End Property
-
-      <Description("Y-component at end of line"), Category("End"), DisplayName("Y"), RefreshProperties(RefreshProperties.All)>
-      Public Property By As String
-        Get
-          Return NumberToString(Owner.m_value.ToY)
-        End Get
-        Set(value As String)
-          Dim y As Double = StringToNumber(value)
-          If Rhino.RhinoMath.IsValidDouble(y) Then Owner.m_value.ToY = y
-        End Set
-      End Property
-
-      <Description("Z-component at end of line"), Category("End"), DisplayName("Z"), RefreshProperties(RefreshProperties.All)>
-      Public Property Bz As String
-        Get
-          Return NumberToString(Owner.m_value.ToZ)
-        End Get
-        Set(value As String)
-          Dim z As Double = StringToNumber(value)
-          If Rhino.RhinoMath.IsValidDouble(z) Then Owner.m_value.ToZ = z
-        End Set
-      End Property
-
-      <Description("Length of line segment"), Category("Properties"), RefreshProperties(RefreshProperties.All)>
-      Public Property Length As String
-        Get
-          Return NumberToString(Owner.m_value.Length)
-        End Get
-        Set(value As String)
-          Dim d As Double = StringToNumber(value)
-          If Rhino.RhinoMath.IsValidDouble(d) Then
-            ' Keeps the start point and moves the end along the current direction. For example,
-            ' (0,0,0)-(3,4,0) set to 10 ends at (6,8,0). A negative length puts the end on the
-            ' opposite side of the start.
-            Dim t As Rhino.Geometry.Vector3d = Owner.m_value.UnitTangent
-            Owner.m_value.To = Owner.m_value.From + t * d
-          End If
-        End Set
-      End Property
-    End Class
-
-#Region " Constructors "
-    Public Sub New()
-      MyBase.New()
-    End Sub
-    Public Sub New(ByVal line As Rhino.Geometry.Line)
-      MyBase.New(line)
-    End Sub
     ''' <summary>
-    ''' Line is a structure, so the copy does not share its endpoints with other.
+    ''' Initializes a new instance of the <see cref="GH_Line"/> class.
     ''' </summary>
-    Public Sub New(ByVal other As GH_Line)
-      MyBase.New(other.m_value)
+    Public Sub New()
+      MyBase.New
     End Sub
-#End Region
 
-#Region " GH_Goo "
+    ''' <summary>
+    ''' Initializes a new instance of the <see cref="GH_Line"/> class.
+    ''' </summary>
+    Public Sub New(ln As Line)
+      Value = ln
+    End Sub
+
+    ''' <summary>
+    ''' Initializes a new instance of the <see cref="GH_Line"/> class.
+    ''' </summary>
+    Public Sub New(item As GH_Line)
+      Value = item.Value
+    End Sub
+
     Public Overrides Function Duplicate() As IGH_Goo
-      Return New GH_Line(Me)
+      Return DuplicateLine()
     End Function
+
     Public Overrides Function DuplicateGeometry() As IGH_GeometricGoo
-      Return New GH_Line(Me)
+      Return DuplicateLine()
     End Function
-    Public Overloads Function DuplicateLine() As GH_Line
-      Return New GH_Line(Me)
+
+    Public Function DuplicateLine() As GH_Line
+      Return New GH_Line(Value)
     End Function
-    Public Overrides ReadOnly Property IsValid() As Boolean
+
+    Public Overrides ReadOnly Property IsValid As Boolean
       Get
-        Return m_value.IsValid
+        ' Validity reads the active document's absolute tolerance, so there must be an active
+        ' document. The same line can change validity when that tolerance changes. A line exactly
+        ' as long as the tolerance is invalid.
+        If m_value.Length > RhinoDoc.ActiveDoc.ModelAbsoluteTolerance Then Return True
+        Return False
       End Get
     End Property
-    Public Overrides ReadOnly Property IsValidWhyNot() As String
+
+    Public Overrides ReadOnly Property IsValidWhyNot As String
       Get
-        Return GH_Format.FormatLineValidity(m_value, "Line")
+        If IsValid Then Return String.Empty
+        Return "Length smaller than model absolute tolerance"
       End Get
     End Property
-    Public Overrides ReadOnly Property Boundingbox() As Rhino.Geometry.BoundingBox
+
+    Public Overrides ReadOnly Property Boundingbox As BoundingBox
       Get
+        ' Invalid lines report an empty box, which ClippingBox passes on to the preview.
+        If Not IsValid Then Return BoundingBox.Empty
         Return m_value.BoundingBox
       End Get
     End Property
-    ''' <summary>
-    ''' Only the two endpoints are transformed. A mirror or rotation can leave the corners out of
-    ''' order, and MakeValid puts each axis back into minimum-to-maximum order.
-    ''' </summary>
-    Public Overrides Function GetBoundingBox(xform As Rhino.Geometry.Transform) As Rhino.Geometry.BoundingBox
-      Dim a = m_value.From
-      Dim b = m_value.To
 
-      a.Transform(xform)
-      b.Transform(xform)
-
-      Dim box = New Rhino.Geometry.BoundingBox(a, b)
-      box.MakeValid()
-
-      Return box
+    Public Overrides Function GetBoundingBox(xform As Transform) As BoundingBox
+      If Not IsValid Then Return BoundingBox.Empty
+      ' Line is a structure, so transforming this local copy leaves m_value untouched.
+      Dim ln As Line = m_value
+      ln.Transform(xform)
+      Return ln.BoundingBox
     End Function
+
     Public Overrides Function ToString() As String
-      Return GH_Format.FormatLine(Me)
+      If Not IsValid Then Return "Invalid Line"
+      ' TypeName is "Line", so a valid line prints as "Line(Line)".
+      Return String.Concat("Line(", TypeName, ")")
     End Function
-    Public Overrides ReadOnly Property TypeDescription() As String
+
+    Public Overrides ReadOnly Property TypeDescription As String
       Get
-        Return "A 3D line segment"
+        Return "Represents a line primitive."
       End Get
     End Property
-    Public Overrides ReadOnly Property TypeName() As String
+
+    Public Overrides ReadOnly Property TypeName As String
       Get
         Return "Line"
       End Get
     End Property
-    Public Overrides Function Transform(ByVal xform As Rhino.Geometry.Transform) As IGH_GeometricGoo
-      ' Changes this instance in place and returns it, so callers that keep the original must
-      ' duplicate it first.
-      If Not IsValid Then Return Nothing
+
+    Public Overrides Function Transform(xform As Transform) As IGH_GeometricGoo
+      ' This transforms in place and returns Me, not a copy. Callers that need the original must
+      ' call DuplicateGeometry first.
       m_value.Transform(xform)
       Return Me
     End Function
-    Public Overrides Function Morph(ByVal xmorph As Rhino.Geometry.SpaceMorph) As IGH_GeometricGoo
-      ' The result is a curve rather than a line, because a morph can bend the segment. This
-      ' instance keeps its value.
-      If Not IsValid Then Return Nothing
-      Dim crv As Rhino.Geometry.NurbsCurve = m_value.ToNurbsCurve
-      xmorph.Morph(crv)
-      Return New GH_Curve(crv)
-    End Function
-    Public Overrides Function CastFrom(ByVal source As Object) As Boolean
 
-      'Convert rhino types to goo
-      Return GH_Convert.ToGHLine(source, GH_Conversion.Both, Me)
+    Public Overrides Function Morph(xmorph As SpaceMorph) As IGH_GeometricGoo
+      ' Only the two endpoints are morphed, so the result is always a straight segment even where
+      ' the morph bends space.
+      m_value = New Line(xmorph.MorphPoint(m_value.From), xmorph.MorphPoint(m_value.[To]))
+      Return Me
     End Function
-    Public Overrides Function CastTo(Of Q)(ByRef target As Q) As Boolean
-      ' Same test as the domain cast: T must accept a Rhino Line, such as Line or Object.
-      If GetType(Q).IsAssignableFrom(GH_TypeLib.t_rc_line) Then
-        Dim obj_target As Object = DirectCast(m_value, Object)
-        target = CType(obj_target, Q)
+
+    Public Overrides Function CastFrom(source As Object) As Boolean
+      If source Is Nothing Then Return False
+
+      ' Only a bare Line structure is accepted. Anything else, another GH_Line included, returns
+      ' False.
+      If TypeOf source Is Line Then
+        m_value = DirectCast(source, Line)
         Return True
       End If
+
       Return False
     End Function
-#End Region
 
-#Region " IGH_Serializable "
-    Public Overrides Function Write(ByVal writer As GH_IWriter) As Boolean
-      ' Six coordinates are stored under "Line". Read expects the same key and order: start X, Y,
-      ' Z, then end X, Y, Z.
-      writer.SetLine("Line", New GH_IO.Types.GH_Line(m_value.From.X, m_value.From.Y, m_value.From.Z, m_value.To.X, m_value.To.Y, m_value.To.Z))
+    Public Overrides Function CastTo(Of T)(ByRef target As T) As Boolean
+      ' Branch order decides the result. Object gets the Line structure. Curve, GeometryBase and
+      ' other bases of PolylineCurve stop at the PolylineCurve branch, so the LineCurve branch is
+      ' in practice reached only for LineCurve itself.
+      If GetType(T).IsAssignableFrom(GetType(Line)) Then
+        target = DirectCast(CType(m_value, Object), T)
+        Return True
+      ElseIf GetType(T).IsAssignableFrom(GetType(PolylineCurve)) Then
+        Dim plCurve As PolylineCurve = New PolylineCurve(New Point3d() {m_value.From, m_value.[To]})
+        target = DirectCast(CType(plCurve, Object), T)
+        Return True
+      ElseIf GetType(T).IsAssignableFrom(GetType(LineCurve)) Then
+        Dim c As LineCurve = New LineCurve(m_value)
+        target = DirectCast(CType(c, Object), T)
+        Return True
+      ElseIf GetType(T).IsAssignableFrom(GetType(Polyline)) Then
+        target = DirectCast(CType(New Polyline(New Point3d() {m_value.From, m_value.[To]}), Object), T)
+        Return True
+      ElseIf GetType(T) Is GetType(GH_Curve) Then
+        Dim plCurve As PolylineCurve = New PolylineCurve(New Point3d() {m_value.From, m_value.[To]})
+        Dim res As Object = New GH_Curve(plCurve)
+        target = DirectCast(res, T)
+        Return True
+      End If
+
+      Return False
+    End Function
+
+    Public Overrides Function Write(writer As GH_IWriter) As Boolean
+      ' The keys "ln_a" and "ln_b" must stay in step with Read.
+      writer.SetPoint3D("ln_a", New Global.GH_IO.Types.GH_Point3D(m_value.FromX, m_value.FromY, m_value.FromZ))
+      writer.SetPoint3D("ln_b", New Global.GH_IO.Types.GH_Point3D(m_value.ToX, m_value.ToY, m_value.ToZ))
       Return True
     End Function
-    Public Overrides Function Read(ByVal reader As GH_IReader) As Boolean
-      Dim line As GH_IO.Types.GH_Line
-      line = reader.GetLine("Line")
-      m_value = New Rhino.Geometry.Line(New Rhino.Geometry.Point3d(line.A.x, line.A.y, line.A.z), New Rhino.Geometry.Point3d(line.B.x, line.B.y, line.B.z))
+
+    Public Overrides Function Read(reader As GH_IReader) As Boolean
+      Dim a As Global.GH_IO.Types.GH_Point3D = reader.GetPoint3D("ln_a")
+      Dim b As Global.GH_IO.Types.GH_Point3D = reader.GetPoint3D("ln_b")
+      Value = New Line(a.x, a.y, a.z, b.x, b.y, b.z)
       Return True
     End Function
-#End Region
 
-#Region " IGH_BakeAwareData "
-    Public Function BakeGeometry(doc As Rhino.RhinoDoc, att As Rhino.DocObjects.ObjectAttributes, ByRef obj_guid As Guid) As Boolean Implements IGH_BakeAwareData.BakeGeometry
-      If Not Me.IsValid Then Return False
-      ' A line this short is not added to the document. When False is returned, obj_guid is left
-      ' unassigned.
-      If m_value.Length < 1.0E-32 Then Return False
-      obj_guid = doc.Objects.AddLine(m_value, att)
+    Public Function BakeGeometry(doc As RhinoDoc, att As ObjectAttributes, ByRef obj_guid As Guid) As Boolean Implements IGH_BakeAwareData.BakeGeometry
+      ' Invalid lines are not baked, and obj_guid is left as passed.
+      If Not IsValid Then Return False
+      Dim rc As Curve = New LineCurve(m_value)
+      obj_guid = doc.Objects.AddCurve(rc, att)
       Return True
     End Function
-#End Region
 
-#Region " IGH_PreviewData "
-    Public ReadOnly Property ClippingBox As Rhino.Geometry.BoundingBox
+    Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
         Return Boundingbox
       End Get
     End Property
 
+    ''' <summary>
+    ''' A line has no mesh preview, only wires.
+    ''' </summary>
     Public Sub DrawViewportMeshes(args As GH_PreviewMeshArgs) Implements IGH_PreviewData.DrawViewportMeshes
-      ' Empty implementation
     End Sub
-    Public Sub DrawViewportWires(args As GH_PreviewWireArgs) Implements IGH_PreviewData.DrawViewportWires
-      ' Nothing is drawn while the geometry is not loaded or when the pen thickness is zero.
-      If Not Me.IsGeometryLoaded Then Return
 
-      If args.CurvePen.Thickness = 0 Then Return
-      ' CInt rounds the pen thickness to a whole number, so 1.5 is drawn as 2.
-      args.Pipeline.DrawLine(m_value, args.CurvePen.Color, CInt(args.CurvePen.Thickness))
+    Public Sub DrawViewportWires(args As GH_PreviewWireArgs) Implements IGH_PreviewData.DrawViewportWires
+      ' Invalid lines are not drawn.
+      If Not IsValid Then Return
+      args.Pipeline.DrawLine(m_value, args.Color, args.Thickness)
     End Sub
-#End Region
 
     Public Overrides Function EmitProxy() As IGH_GooProxy
       Return New GH_LineProxy(Me)
     End Function
-  End Class
+
+    Public Class GH_LineProxy
+      Inherits GH_GooProxy(Of GH_Line)
+
+      ''' <summary>
+      ''' Nothing to prepare beyond the base proxy.
+      ''' </summary>
+      Public Overrides Sub Construct()
+        MyBase.Construct()
+      End Sub
+
+      ''' <summary>
+      ''' RefreshProperties.All keeps Length in the panel current after a coordinate edit.
+      ''' </summary>
+      <DisplayName("X")>
+      <RefreshProperties(RefreshProperties.All)>
+      <Category("Start")>
+      <Description("X-component at start of line")>
+      Public Property Ax() As String
+        Get
+          Return Owner.Value.FromX.ToString
+        End Get
+        Set(value As String)
+          Dim v1 As Double
+          If GH_Convert.ToDouble(value, v1, GH_Conversion.Both) Then
+            ' Line is a structure returned by value, so it is copied, edited and assigned back
+            ' whole.
+            Dim ln As Line = Owner.Value
+            ln.From = New Point3d(v1, ln.FromY, ln.FromZ)
+            Owner.Value = ln
+          End If
+        End Set
+      End Property
+
+      <DisplayName("Y")>
+      <RefreshProperties(RefreshProperties.All)>
+      <Category("Start")>
+      <Description("Y-component at start of line")>
+      Public Property Ay() As String
+        Get
+          Return Owner.Value.FromY.ToString
+        End Get
+        Set(value As String)
+          Dim v2 As Double
+          If GH_Convert.ToDouble(value, v2, GH_Conversion.Both) Then
+            Dim ln As Line = Owner.Value
+            ln.From = New Point3d(ln.FromX, v2, ln.FromZ)
+            Owner.Value = ln
+          End If
+        End Set
+      End Property
+
+      <DisplayName("Z")>
+      <RefreshProperties(RefreshProperties.All)>
+      <Category("Start")>
+      <Description("Z-component at start of line")>
+      Public Property Az() As String
+        Get
+          Return Owner.Value.FromZ.ToString
+        End Get
+        Set(value As String)
+          Dim v3 As Double
+          If GH_Convert.ToDouble(value, v3, GH_Conversion.Both) Then
+            Dim ln As Line = Owner.Value
+            ln.From = New Point3d(ln.FromX, ln.FromY, v3)
+            Owner.Value = ln
+          End If
+        End Set
+      End Property
+
+      <DisplayName("X")>
+      <RefreshProperties(RefreshProperties.All)>
+      <Category("End")>
+      <Description("X-component at end of line")>
+      Public Property Bx() As String
+        Get
+          Return Owner.Value.ToX.ToString
+        End Get
+        Set(value As String)
+          Dim v1 As Double
+          If GH_Convert.ToDouble(value, v1, GH_Conversion.Both) Then
+            Dim ln As Line = Owner.Value
+            ln.[To] = New Point3d(v1, ln.ToY, ln.ToZ)
+            Owner.Value = ln
+          End If
+        End Set
+      End Property
+
+      <DisplayName("Y")>
+      <RefreshProperties(RefreshProperties.All)>
+      <Category("End")>
+      <Description("Y-component at end of line")>
+      Public Property [By]() As String
+        Get
+          Return Owner.Value.ToY.ToString
+        End Get
+        Set(value As String)
+          Dim v2 As Double
+          If GH_Convert.ToDouble(value, v2, GH_Conversion.Both) Then
+            Dim ln As Line = Owner.Value
+            ln.[To] = New Point3d(ln.ToX, v2, ln.ToZ)
+            Owner.Value = ln
+          End If
+        End Set
+      End Property
+
+      <DisplayName("Z")>
+      <RefreshProperties(RefreshProperties.All)>
+      <Category("End")>
+      <Description("Z-component at end of line")>
+      Public Property Bz() As String
+        Get
+          Return Owner.Value.ToZ.ToString
+        End Get
+        Set(value As String)
+          Dim v3 As Double
+          If GH_Convert.ToDouble(value, v3, GH_Conversion.Both) Then
+            Dim ln As Line = Owner.Value
+            ln.[To] = New Point3d(ln.ToX, ln.ToY, v3)
+            Owner.Value = ln
+          End If
+        End Set
+      End Property
+
+      <Category("Properties")>
+      <Description("Length of line segment")>
+      <RefreshProperties(RefreshProperties.All)>
+      Public Property Length() As String
+        Get
+          Return Owner.Value.Length.ToString
+        End Get
+        Set(value As String)
+          Dim v1 As Double
+          If GH_Convert.ToDouble(value, v1, GH_Conversion.Both) Then
+            Dim ln As Line = Owner.Value
+            ' The start point stays and the end point moves along the current direction.
+            ln.Length = v1
+            Owner.Value = ln
+          End If
+        End Set
+      End Property
+
+      Public Sub New(item As GH_Line)
+        MyBase.New(item)
+      End Sub
+    End Class
+  End Class 'Class GH_Line
 End Namespace

@@ -1,394 +1,413 @@
-Imports Grasshopper.Kernel.Types
-Imports Grasshopper.Kernel
-Imports GH_IO.Serialization
-Imports GH_IO.Types
-Imports Grasshopper.Kernel.Parameters.Hints
+Option Strict On
+
+Imports System
 Imports System.Reflection
+Imports System.Drawing
+Imports Grasshopper.Kernel
 
 Namespace Grasshopper.Kernel.Types
+
   ''' <summary>
-  ''' Holds any object, preferring its goo form. Baking and preview are forwarded to the object when
-  ''' it supports them.
+  ''' Provides a generic goo class that wraps up any type of data that can be "cast to goo".
   ''' </summary>
   Public Class GH_ObjectWrapper
     Inherits GH_Goo(Of Object)
-    Implements IGH_BakeAwareData
-    Implements IGH_PreviewData
+    Implements IGH_BakeAwareData, IGH_PreviewData
 
-
-#Region "Construction"
+#Region "Constructors"
     Public Sub New()
       MyBase.New()
     End Sub
-
+    ''' <summary>
+    ''' Nothing leaves the value unset. A wrapper argument is unwrapped so wrappers never nest, and
+    ''' the inner value is shared rather than duplicated.
+    ''' </summary>
     Public Sub New(obj As Object)
-      ' Nothing leaves the wrapper empty, and IsValid then reports it as invalid.
-      If obj Is Nothing Then
-        Return
+      If (obj Is Nothing) Then Return
+
+      If (TypeOf obj Is GH_ObjectWrapper) Then
+        Me.m_value = CType(obj, GH_ObjectWrapper).m_value
+      Else
+        Me.m_value = obj
       End If
-      ' A wrapper passed in is unwrapped, so this constructor never nests wrappers. The inner
-      ' value is shared, not copied.
-      If TypeOf obj Is GH_ObjectWrapper Then
-        m_value = CType(obj, GH_ObjectWrapper).m_value
-        Return
-      End If
-      m_value = obj
     End Sub
-
-    Public Overrides Function Duplicate() As IGH_Goo
-      Return DuplicateObject()
-    End Function
-
-    Public Function DuplicateObject() As GH_ObjectWrapper
-      If m_value Is Nothing Then
-        Return New GH_ObjectWrapper()
-      End If
-      ' Goo values are duplicated through their own Duplicate. Any other object is shared by
-      ' reference between the original and the copy.
-      If TypeOf m_value Is IGH_Goo Then
-        Return New GH_ObjectWrapper(DirectCast(m_value, IGH_Goo).Duplicate())
-      End If
-      Return New GH_ObjectWrapper(m_value)
-    End Function
-
 #End Region
 
-#Region "Proxies"
+#Region "Public Methods"
+    Public Overrides Function Duplicate() As IGH_Goo
+      Return Me.DuplicateObject()
+    End Function
+    ''' <summary>
+    ''' Goo values are copied through their own Duplicate. Any other value is passed by reference,
+    ''' so the copy and this instance share that object.
+    ''' </summary>
+    Overloads Function DuplicateObject() As GH_ObjectWrapper
+      If (Me.m_value Is Nothing) Then _
+        Return New GH_ObjectWrapper()
+
+      If (TypeOf (Me.m_value) Is IGH_Goo) Then
+        Return New GH_ObjectWrapper(DirectCast(Me.m_value, IGH_Goo).Duplicate())
+      End If
+
+      Return New GH_ObjectWrapper(Me.m_value)
+    End Function
+
     Public Overrides Function EmitProxy() As IGH_GooProxy
       Return New GH_GenericProxy(Me)
     End Function
-
-#End Region
-
-#Region "Casting"
+    ''' <summary>
+    ''' This never fails. A value that converts to goo is stored as goo, and anything else is stored
+    ''' exactly as given.
+    ''' </summary>
     Public Overrides Function CastFrom(source As Object) As Boolean
-      ' Values that have a goo form are stored as goo, so later casts, validity checks and
-      ' duplication go through that goo.
       Dim goo As IGH_Goo = GH_Convert.ToGoo(source)
-
-      If goo IsNot Nothing Then
+      If (goo IsNot Nothing) Then
         m_value = goo
-      Else
-        m_value = source
-      End If
-
-      ' This always succeeds, whatever the source.
-      Return True
-    End Function
-
-    Public Overrides Function CastTo(Of T)(ByRef target As T) As Boolean
-      If m_value Is Nothing Then Return False
-
-      Dim goo As IGH_Goo = TryCast(m_value, IGH_Goo)
-      ' A wrapped goo decides the cast alone. If it refuses, the plain type test below is not
-      ' tried.
-      If goo IsNot Nothing Then
-        Return goo.CastTo(target)
-      End If
-
-      ' Plain objects cast only to their own type or to a base type or interface of it.
-      If GetType(T).IsAssignableFrom(m_value.GetType()) Then
-        target = CType(m_value, T)
         Return True
       End If
 
+      m_value = source
+      Return True
+    End Function
+    ''' <summary>
+    ''' Goo values decide their own casts. A raw value casts only when Q is its runtime type or a
+    ''' base type or interface of it, and no conversion is attempted.
+    ''' </summary>
+    Public Overrides Function CastTo(Of Q)(ByRef target As Q) As Boolean
+      If (m_value Is Nothing) Then Return False
+
+      Dim goo As IGH_Goo = TryCast(m_value, IGH_Goo)
+      If (goo IsNot Nothing) Then Return goo.CastTo(Of Q)(target)
+
+      If (GetType(Q).IsAssignableFrom(m_value.GetType())) Then
+        target = DirectCast(m_value, Q)
+        Return True
+      End If
       Return False
     End Function
-#End Region
 
-#Region "ScriptVariable"
+    ''' <summary>
+    ''' If the lookup finds a parameterless ShallowDuplicate on the script value and it returns
+    ''' something, that result is handed out. In every other case the base value is returned
+    ''' unchanged.
+    ''' </summary>
     Public Overrides Function ScriptVariable() As Object
       Dim obj As Object = MyBase.ScriptVariable()
-      If obj IsNot Nothing Then
-        ' This is a reflection lookup by name. Its result replaces the base value only when the
-        ' method takes no parameters and returns something other than Nothing.
-        Dim methodInfo As MethodInfo = obj.[GetType]().GetMethod("ShallowDuplicate", BindingFlags.[Public])
-        If methodInfo IsNot Nothing AndAlso methodInfo.GetParameters().Length = 0 Then
-          Dim obj2 As Object = methodInfo.Invoke(obj, Nothing)
-          If obj2 IsNot Nothing Then Return obj2
+      If (obj IsNot Nothing) Then
+        Dim info As Type = obj.GetType()
+        Dim method As MethodInfo = info.GetMethod("ShallowDuplicate", BindingFlags.[Public])
+        If ((method IsNot Nothing) AndAlso (method.GetParameters().Length = 0)) Then
+          Dim dup As Object = method.Invoke(obj, Nothing)
+          If (dup IsNot Nothing) Then Return dup
         End If
       End If
-
-      Return obj
+      Return obj 'fallback
     End Function
+
 #End Region
 
-#Region "Methods"
+#Region "IGH_BakeAwareElement Functions"
+    ''' <summary>
+    ''' Only bake-aware values can bake. Otherwise this returns False and obj_guid is left
+    ''' untouched.
+    ''' </summary>
     Public Function BakeGeometry(doc As Rhino.RhinoDoc, att As Rhino.DocObjects.ObjectAttributes, ByRef obj_guid As Guid) As Boolean Implements IGH_BakeAwareData.BakeGeometry
-      If m_value Is Nothing Then Return False
-      ' Baking and previewing pass through only when the wrapped value implements the matching
-      ' interface. Otherwise baking returns False, the box is empty and drawing does nothing.
-      If Not (TypeOf m_value Is IGH_BakeAwareData) Then
-        Return False
-      End If
-      Return DirectCast(m_value, IGH_BakeAwareData).BakeGeometry(doc, att, obj_guid)
+      If Me.m_value Is Nothing Then Return False
+      If Not (TypeOf (Me.m_value) Is IGH_BakeAwareData) Then Return False
+
+      Dim baker As IGH_BakeAwareData = DirectCast(Me.m_value, IGH_BakeAwareData)
+      Return baker.BakeGeometry(doc, att, obj_guid)
     End Function
 
-
-    Public ReadOnly Property ClippingBox() As Rhino.Geometry.BoundingBox Implements IGH_PreviewData.ClippingBox
+    ''' <summary>
+    ''' A null or non-previewable value reports an empty box rather than failing.
+    ''' </summary>
+    Public ReadOnly Property ClippingBox As Rhino.Geometry.BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
-        If m_value Is Nothing Then Return Rhino.Geometry.BoundingBox.Empty
-        If Not (TypeOf m_value Is IGH_PreviewData) Then
-          Return Rhino.Geometry.BoundingBox.Empty
-        End If
-        Return DirectCast(m_value, IGH_PreviewData).ClippingBox
+        If Me.m_value Is Nothing Then Return Rhino.Geometry.BoundingBox.Empty
+        If Not (TypeOf (Me.m_value) Is IGH_PreviewData) Then Return Rhino.Geometry.BoundingBox.Empty
+
+        Dim prev As IGH_PreviewData = DirectCast(Me.m_value, IGH_PreviewData)
+        Return prev.ClippingBox
       End Get
     End Property
-
     Public Sub DrawViewportMeshes(args As GH_PreviewMeshArgs) Implements IGH_PreviewData.DrawViewportMeshes
-      If m_value Is Nothing OrElse Not (TypeOf m_value Is IGH_PreviewData) Then
-        Return
-      End If
-      DirectCast(m_value, IGH_PreviewData).DrawViewportMeshes(args)
+      If Me.m_value Is Nothing Then Return
+      If Not (TypeOf (Me.m_value) Is IGH_PreviewData) Then Return
+
+      Dim prev As IGH_PreviewData = DirectCast(Me.m_value, IGH_PreviewData)
+      prev.DrawViewportMeshes(args)
     End Sub
 
     Public Sub DrawViewportWires(args As GH_PreviewWireArgs) Implements IGH_PreviewData.DrawViewportWires
-      If m_value Is Nothing OrElse Not (TypeOf m_value Is IGH_PreviewData) Then
-        Return
-      End If
-      DirectCast(m_value, IGH_PreviewData).DrawViewportWires(args)
+      If Me.m_value Is Nothing Then Return
+      If Not (TypeOf (Me.m_value) Is IGH_PreviewData) Then Return
+
+      Dim prev As IGH_PreviewData = DirectCast(Me.m_value, IGH_PreviewData)
+      prev.DrawViewportWires(args)
     End Sub
 #End Region
 
-#Region "Properties"
-
-    Public Overrides ReadOnly Property IsValid() As Boolean
+#Region " Basic Properties "
+    ''' <summary>
+    ''' A null value is invalid. Non-goo values always count as valid, while goo values answer for
+    ''' themselves.
+    ''' </summary>
+    Public Overrides ReadOnly Property IsValid As Boolean
       Get
-        If m_value Is Nothing Then Return False
-        If TypeOf m_value Is IGH_Goo Then
-          Return DirectCast(m_value, IGH_Goo).IsValid
-        End If
-        ' Any non-goo object counts as valid, so only goo can report itself invalid.
-        Return True
+        If (Me.m_value Is Nothing) Then Return False
+        If (Not (TypeOf (Me.m_value) Is IGH_Goo)) Then Return True
+        Return (DirectCast(Me.m_value, IGH_Goo).IsValid)
       End Get
     End Property
-
     Public Overrides Function ToString() As String
-      If m_value Is Nothing Then
-        Return "Null"
-      End If
-      Return m_value.ToString()
+      If (Me.m_value Is Nothing) Then Return "Null"
+      Return Me.m_value.ToString
     End Function
-
-    Public Overrides ReadOnly Property TypeDescription() As String
+    Public Overrides ReadOnly Property TypeDescription As String
       Get
         Return "Generic goo"
       End Get
     End Property
-
-    Public Overrides ReadOnly Property TypeName() As String
+    Public Overrides ReadOnly Property TypeName As String
       Get
         Return "Goo"
       End Get
     End Property
-
 #End Region
 
-#Region "I/O"
+#Region " I/O "
 
-    Public Overrides Function Read(reader As GH_IReader) As Boolean
-      ' The value is cleared first so a failed or empty read never leaves a previous value behind.
-      m_value = Nothing
 
-      ' An empty reader counts as a successful read of Nothing.
-      If reader.ItemCount = 0 Then
-        Return True
-      End If
+    ''' <summary>
+    ''' The value is cleared first, so an empty reader succeeds with Nothing. Only the first item
+    ''' not named null_string is decoded; True is returned right after it, and later items are
+    ''' ignored. If every item is named null_string, this returns False with the value still
+    ''' Nothing.
+    ''' </summary>
+    Public Overrides Function Read(reader As GH_IO.Serialization.GH_IReader) As Boolean
 
-      Dim item As GH_Item
-      ' Only the first item not named "null_string" is used, because every branch returns on it
-      ' and later items are ignored. A reader that holds only "null_string" items ends with
-      ' Nothing and returns False.
-      For Each item In reader.Items
-        If item.Name = "null_string" Then Continue For
+      Me.m_value = Nothing
+      If reader.ItemCount = 0 Then Return True
 
-        Select Case item.Type
-          Case GH_Types.gh_bool
-          m_value = New GH_Boolean(item._bool)
+      For Each item As GH_IO.Types.GH_Item In reader.Items
+        If item.Name <> "null_string" Then
+          Select Case item.Type
+            Case GH_IO.Types.GH_Types.gh_bool
+              Me.m_value = New GH_Boolean(item._bool)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_byte
+              ' Bytes widen to Integer without loss, for example 200 stays 200.
+              Me.m_value = New GH_Integer(CType(item._byte, Integer))
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_int32
+              Me.m_value = New GH_Integer(item._int32)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_int64
+              ' Int64 is stored as Double, so magnitudes above 2^53 lose precision; for example
+              ' 9007199254740993 reads back as 9007199254740992.
+              Me.m_value = New GH_Number(CType(item._int64, Double))
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_single
+              Me.m_value = New GH_Number(CType(item._single, Double))
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_double
+              Me.m_value = New GH_Number(item._double)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_decimal
+              Me.m_value = New GH_Number(item._decimal)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_datetime
+              Me.m_value = New GH_Time(item._date)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_guid
+              Me.m_value = New GH_Guid(item._guid)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_string
+              Me.m_value = New GH_String(item._string)
+              Exit Select
+
+            ' 3D geometric primitive deserialisation
+            Case GH_IO.Types.GH_Types.gh_point
+              ' Two-dimensional drawing types gain Z = 0.
+              Dim point As New Rhino.Geometry.Point3d(item._drawing_point.X, item._drawing_point.Y, 0)
+              Me.m_value = New GH_Point(point)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_point2f
+              Dim point As New Rhino.Geometry.Point3d(item._drawing_pointf.X, item._drawing_pointf.Y, 0)
+              Me.m_value = New GH_Point(point)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_size
+              ' Sizes become planar vectors, with Width as X and Height as Y.
+              Dim size As New Rhino.Geometry.Vector3d(item._drawing_size.Width, item._drawing_size.Height, 0)
+              Me.m_value = New GH_Vector(size)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_size2f
+              Dim size As New Rhino.Geometry.Vector3d(item._drawing_sizef.Width, item._drawing_sizef.Height, 0)
+              Me.m_value = New GH_Vector(size)
+              Exit Select
+
+            ' Rectangles have no mapping here, so reading fails.
+            Case GH_IO.Types.GH_Types.gh_rect
+              Return False
+
+            Case GH_IO.Types.GH_Types.gh_rect2f
+              Return False
+
+            Case GH_IO.Types.GH_Types.gh_color
+              Me.m_value = New GH_Colour(item._drawing_color)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_point2d
+              Dim point As New Rhino.Geometry.Point3d(item._point2d.x, item._point2d.y, 0.0)
+              Me.m_value = New GH_Point(point)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_point3d
+              Dim point As New Rhino.Geometry.Point3d(item._point3d.x, item._point3d.y, item._point3d.z)
+              Me.m_value = New GH_Point(point)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_point4d
+              ' W is dropped and x, y, z are taken as stored, without dividing by W. For example,
+              ' (2, 4, 6, 2) gives the point (2, 4, 6).
+              Dim point As New Rhino.Geometry.Point3d(item._point4d.x, item._point4d.y, item._point4d.z)
+              Me.m_value = New GH_Point(point)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_interval1d
+              Dim interval As New Rhino.Geometry.Interval(item._interval1d.a, item._interval1d.b)
+              Me.m_value = New GH_Interval(interval)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_interval2d
+              Dim uInt As New Rhino.Geometry.Interval(item._interval2d.u.a, item._interval2d.u.b)
+              Dim vInt As New Rhino.Geometry.Interval(item._interval2d.v.a, item._interval2d.v.b)
+              Dim domain As New UVInterval(uInt, vInt)
+              Me.m_value = New GH_Interval2D(domain)
+              Exit Select
+
+            ' 3D aggregate geometry deserialisation
+            Case GH_IO.Types.GH_Types.gh_line
+              Dim point_A As New Rhino.Geometry.Point3d(item._line.A.x, item._line.A.y, item._line.A.z)
+              Dim Point_B As New Rhino.Geometry.Point3d(item._line.B.x, item._line.B.y, item._line.B.z)
+              Dim line As New Rhino.Geometry.Line(point_A, Point_B)
+              Me.m_value = New GH_Line(line)
+              Exit Select
+
+            Case GH_IO.Types.GH_Types.gh_plane
+              ' Planes, triangles, polylines and boxes are not decoded, so reading fails.
+              Return (False)
+
+            Case GH_IO.Types.GH_Types.gh_triangle, GH_IO.Types.GH_Types.gh_polyline, GH_IO.Types.GH_Types.gh_box
+              Return (False)
+
+            Case GH_IO.Types.GH_Types.gh_version
+              ' A version is kept only as its text.
+              Me.m_value = New GH_String(item._version.ToString)
+              Exit Select
+
+            ' Any other item type makes the read fail.
+            Case Else : Return (False)
+
+          End Select
+
           Return True
-
-          Case GH_Types.gh_byte
-          ' Bytes are widened to integer goo and are not kept as bytes.
-          m_value = New GH_Integer(CInt(item._byte))
-          Return True
-
-          Case GH_Types.gh_int32
-          m_value = New GH_Integer(item._int32)
-          Return True
-
-          Case GH_Types.gh_int64
-          ' Int64 becomes a Double number, so magnitudes above 2^53 lose their exact value.
-          m_value = New GH_Number(CDbl(item._int64))
-          Return True
-
-          Case GH_Types.gh_single
-          m_value = New GH_Number(CDbl(item._single))
-          Return True
-
-          Case GH_Types.gh_double
-          m_value = New GH_Number(item._double)
-          Return True
-
-          Case GH_Types.gh_decimal
-          m_value = New GH_Number(CDbl(item._decimal))
-          Return True
-
-          Case GH_Types.gh_date
-          m_value = New GH_Time(item._date)
-          Return True
-
-          Case GH_Types.gh_guid
-          m_value = New GH_Guid(item._guid)
-          Return True
-
-          Case GH_Types.gh_string
-          m_value = New GH_String(item._string)
-          Return True
-
-          Case GH_Types.gh_version
-          ' Versions are kept as their text form.
-          m_value = New GH_String(item._version.ToString())
-          Return True
-
-          Case GH_Types.gh_drawing_color
-          m_value = New GH_Colour(item._drawing_color)
-          Return True
-
-          Case GH_Types.gh_drawing_point
-          ' Two-dimensional drawing points get Z = 0. Sizes and 2D points below follow the same
-          ' rule.
-          m_value = New GH_Point(New Rhino.Geometry.Point3d(item._drawing_point.X, item._drawing_point.Y, 0.0))
-          Return True
-
-          Case GH_Types.gh_drawing_pointf
-          m_value = New GH_Point(New Rhino.Geometry.Point3d(item._drawing_pointf.X, item._drawing_pointf.Y, 0.0))
-          Return True
-
-          Case GH_Types.gh_drawing_rectangle
-            ' Rectangles and bounding boxes have no conversion here, so the read fails with the
-            ' value left Nothing.
-            Return False
-
-          Case GH_Types.gh_drawing_rectanglef
-            Return False
-
-          Case GH_Types.gh_drawing_size
-          m_value = New GH_Vector(New Rhino.Geometry.Vector3d(item._drawing_size.Width, item._drawing_size.Height, 0.0))
-          Return True
-
-          Case GH_Types.gh_drawing_sizef
-          m_value = New GH_Vector(New Rhino.Geometry.Vector3d(item._drawing_sizef.Width, item._drawing_sizef.Height, 0.0))
-          Return True
-
-          Case GH_Types.gh_interval1d
-          m_value = New GH_Interval(New Rhino.Geometry.Interval(item._interval1d.a, item._interval1d.b))
-          Return True
-
-          Case GH_Types.gh_interval2d
-          m_value = New GH_Interval2D(New UVInterval( _
-                  New Rhino.Geometry.Interval(item._interval2d.u.a, item._interval2d.u.b), _
-                  New Rhino.Geometry.Interval(item._interval2d.v.a, item._interval2d.v.b)))
-          Return True
-
-          Case GH_Types.gh_point2d
-          m_value = New GH_Point(New Rhino.Geometry.Point3d(item._point2d.x, item._point2d.y, 0.0))
-          Return True
-
-          Case GH_Types.gh_point3d
-          m_value = New GH_Point(New Rhino.Geometry.Point3d(item._point3d.x, item._point3d.y, item._point3d.z))
-          Return True
-
-          Case GH_Types.gh_point4d
-          ' The fourth coordinate is dropped. It is not divided into x, y and z.
-          m_value = New GH_Point(New Rhino.Geometry.Point3d(item._point4d.x, item._point4d.y, item._point4d.z))
-          Return True
-
-          Case GH_Types.gh_line
-          m_value = New GH_Line(New Rhino.Geometry.Line(New Rhino.Geometry.Point3d(item._line.A.x, item._line.A.y, item._line.A.z), New Rhino.Geometry.Point3d(item._line.B.x, item._line.B.y, item._line.B.z)))
-          Return True
-
-          Case GH_Types.gh_boundingbox
-            Return False
-
-          Case GH_Types.unset
-            Return False
-
-          Case Else
-            Return False
-
-        End Select
+        End If
       Next
 
       Return False
+
     End Function
 
 #End Region
 
-#Region "Proxy"
+#Region " Proxy "
+
     ''' <summary>
-    ''' Read-only editor view. It cannot parse text, ignores user strings and has nothing to
-    ''' construct.
+    ''' This is a display-only proxy. Parsing is unsupported, FromString always fails, and the user
+    ''' string is never stored.
     ''' </summary>
     Private Class GH_GenericProxy
       Implements IGH_GooProxy
-
       Public Sub New(wrapper As GH_ObjectWrapper)
-        m_data = wrapper
+        Me.m_data = wrapper
       End Sub
 
-#Region "Wrapped"
-      Private m_data As GH_ObjectWrapper
+      Private ReadOnly m_data As GH_ObjectWrapper
 
-      Public ReadOnly Property ProxyOwner() As IGH_Goo Implements IGH_GooProxy.ProxyOwner
+      Public ReadOnly Property ProxyOwner As IGH_Goo Implements IGH_GooProxy.ProxyOwner
         Get
           Return m_data
         End Get
       End Property
 
-      Public ReadOnly Property Valid() As Boolean Implements IGH_GooProxy.Valid
+      Public ReadOnly Property Valid As Boolean Implements IGH_GooProxy.Valid
         Get
           If m_data Is Nothing Then Return False
           Return m_data.IsValid
         End Get
       End Property
-#End Region
 
-#Region "Methods"
       Public Function FormatInstance() As String Implements IGH_GooProxy.FormatInstance
         If m_data Is Nothing Then Return "null"
         Return m_data.ToString()
       End Function
 
-      Public Function FromString(ByVal [in] As String) As Boolean Implements IGH_GooProxy.FromString
-        Return False
+      Public Function FromString(in_ As String) As Boolean Implements IGH_GooProxy.FromString
+        Return (False)
       End Function
 
-      Public ReadOnly Property IsParsable() As Boolean Implements IGH_GooProxy.IsParsable
+      Public ReadOnly Property TypeName As String Implements IGH_GooProxy.TypeName
         Get
-          Return False
+          If m_data Is Nothing Then Return "Generic"
+          Return m_data.TypeName
         End Get
       End Property
 
-      Public Function MutateString(ByVal [in] As String) As String Implements IGH_GooProxy.MutateString
-        Return [in]
+      Public ReadOnly Property TypeDescription As String Implements IGH_GooProxy.TypeDescription
+        Get
+          If m_data Is Nothing Then Return "Generic data"
+          Return m_data.TypeDescription
+        End Get
+      End Property
+
+      Public ReadOnly Property IsParsable As Boolean Implements IGH_GooProxy.IsParsable
+        Get
+          Return (False)
+        End Get
+      End Property
+
+      Public Function MutateString(old As String) As String Implements IGH_GooProxy.MutateString
+        Return old
       End Function
 
-      Public Property UserString() As String Implements IGH_GooProxy.UserString
+      Public Property UserString As String Implements IGH_GooProxy.UserString
         Get
           Return Nothing
         End Get
         Set(value As String)
-
         End Set
       End Property
 
       Public Sub Construct() Implements IGH_GooProxy.Construct
-
       End Sub
-#End Region
-
     End Class
+
 #End Region
 
   End Class
+
 End Namespace

@@ -1,433 +1,548 @@
+Imports System.ComponentModel
 Imports GH_IO.Serialization
 Imports Rhino
 Imports Rhino.DocObjects
 Imports Rhino.Geometry
+Imports Rhino.Runtime
 Imports Rhino.Render
-Imports System.ComponentModel
 
 Namespace Grasshopper.Kernel.Types
   ''' <summary>
-  ''' Wraps a SubD that is held locally, referenced by id from a document, or both. Preview and
-  ''' render meshes are cached in m_meshes.
+  ''' Represents Rhino.Geometry.SubD.
   ''' </summary>
   Public Class GH_SubD
     Inherits GH_GeometricGoo(Of SubD)
-    Implements IGH_BakeAwareData, IGH_PreviewData, IGH_PreviewMeshData, IGH_RenderAwareData, IGH_GeometricGooWithObjRef
+    Implements IGH_BakeAwareData, IGH_PreviewData, IGH_PreviewMeshData,
+               IGH_RenderAwareData, IGH_GeometricGooWithObjRef
 
+    ''' <summary>
+    ''' Guid.Empty means no document reference. m_objref is a cached reference this instance owns
+    ''' and disposes. m_mesh and m_wires are preview caches built on demand.
+    ''' </summary>
+    Private m_ref_id As Guid = Guid.Empty
+    Private m_objref As ObjRef
+    Private m_mesh As Mesh
+    Private m_wires As Curve()
+
+#Region " Constructors "
+    ''' <summary>
+    ''' Initializes a new instance of the <see cref="T:GH_SubD" /> class.
+    ''' </summary>
     Public Sub New()
+      MyBase.New()
     End Sub
-
-    Public Sub New(geometry As SubD)
-      MyBase.New(geometry)
-      If Me.m_value Is Nothing Then
-        Return
+    ''' <summary>
+    ''' Initializes a new instance of the <see cref="T:GH_SubD" /> class with a target SubD.
+    ''' </summary>
+    Public Sub New(subd As SubD)
+      MyBase.New(subd)
+      If m_value IsNot Nothing Then
+        m_value.UpdateSurfaceMeshCache(True)
       End If
-      ' The surface mesh cache is built eagerly for a newly wrapped SubD.
-      Me.m_value.UpdateSurfaceMeshCache(True)
     End Sub
-
+    ''' <summary>
+    ''' Initializes a new instance of the <see cref="T:GH_SubD" /> class
+    ''' with a reference to document geometry.
+    ''' </summary>
     Public Sub New(id As Guid)
-      ' Only the id is stored here. The geometry stays unloaded until LoadGeometry is called.
+      MyBase.New()
       Me.m_ref_id = id
     End Sub
-
+    ''' <summary>
+    ''' Initializes a new instance of the <see cref="T:GH_SubD" /> class by
+    ''' duplicating <paramref name="other" />.
+    ''' </summary>
     Public Sub New(other As GH_SubD)
+      MyBase.New()
+
       If other Is Nothing Then
         Throw New ArgumentNullException("other")
       End If
-      ' The id is set before the ObjRef is copied. The ReferenceID setter disposes any held ObjRef
-      ' whose id differs, and none is held yet at this point.
+
+      ' ReferenceID is set while m_objref is still Nothing, so the setter has nothing to dispose.
+      ' The copied ObjRef is attached afterwards.
       Me.ReferenceID = other.ReferenceID
+
       If other.m_objref IsNot Nothing Then
         Me.m_objref = New ObjRef(other.m_objref)
       End If
+
       If other.m_value IsNot Nothing Then
-        ' The value goes through the Value setter, which builds the surface mesh cache if it is
-        ' missing. The source's evaluation cache is then copied over.
+        ' Going through the Value setter builds a surface mesh cache if the duplicate lacks one.
+        ' CopyEvaluationCache then brings over the source's cache.
         Me.Value = TryCast(other.m_value.Duplicate(), SubD)
-        Me.m_value.CopyEvaluationCache(other.m_value)
+        If Me.m_value IsNot Nothing Then
+          Me.m_value.CopyEvaluationCache(other.m_value)
+        End If
       End If
-      If other.m_meshes IsNot Nothing Then
-        ' The array is cloned and each mesh is shallow-duplicated. The copy can then dispose its
-        ' own meshes without touching the source's.
-        Me.m_meshes = CType(other.m_meshes.Clone(), Mesh())
-        For i As Integer = 0 To Me.m_meshes.Length - 1
-          Me.m_meshes(i) = DirectCast(Me.m_meshes(i).DuplicateShallow(), Mesh)
-        Next
+
+      If other.m_mesh IsNot Nothing Then
+        ' The mesh is duplicated so each instance disposes only its own. Wires are not copied and
+        ' are rebuilt on the next wire draw.
+        Me.m_mesh = other.m_mesh.Duplicate()
       End If
     End Sub
-
+    ''' <summary>
+    ''' Initializes a new instance of the <see cref="T:GH_SubD" /> class.
+    ''' </summary>
     Friend Sub New(objectReference As ObjRef)
+      MyBase.New()
       Me.m_ref_id = objectReference.ObjectId
-      ' A new ObjRef is built from the document and id rather than holding on to the caller's
-      ' object.
+      ' A new ObjRef is made from the document and id, and the passed objectReference is not
+      ' stored, so the caller keeps ownership of it.
       Me.m_objref = New ObjRef(objectReference.Document, objectReference.ObjectId)
     End Sub
+#End Region
 
-    Private Function GetObjRef() As ObjRef Implements IGH_GeometricGooWithObjRef.GetObjRef
-      If Me.m_objref IsNot Nothing Then
-        ' Returns a new ObjRef on every call. The caller owns it and must dispose it.
-        Return New ObjRef(Me.m_objref)
+#Region "Properties"
+    Private Function IGH_GeometricGooWithObjRef_GetObjRef() As ObjRef Implements IGH_GeometricGooWithObjRef.GetObjRef
+      If m_objref IsNot Nothing Then
+        ' Each call returns a new ObjRef that the caller owns. Without a cached one, the ObjRef
+        ' has no document, only the id.
+        Return New ObjRef(m_objref)
       End If
       If Me.ReferenceID <> Guid.Empty Then
-        ' Without a stored ObjRef, the reference is built from the id alone, with no document.
-        Return New ObjRef(CType(Nothing, RhinoDoc), Me.ReferenceID)
+        Return New ObjRef(Nothing, Me.ReferenceID)
       End If
       Return Nothing
     End Function
 
+    ''' <summary>
+    ''' Creates a deep duplicate of this SubD goo. 
+    ''' </summary>
     Public Overrides Function Duplicate() As IGH_Goo
-      Return Me.DuplicateSubD()
+      Return DuplicateSubD()
     End Function
 
     Public Overrides Function DuplicateGeometry() As IGH_GeometricGoo
-      Return Me.DuplicateSubD()
+      Return DuplicateSubD()
     End Function
 
+    ''' <summary>
+    ''' Creates a deep duplicate of this geometry object. 
+    ''' </summary>
+    ''' <returns>The cloned <see cref="GH_SubD" />.</returns>
     Public Function DuplicateSubD() As GH_SubD
       Return New GH_SubD(Me)
     End Function
-
+    ''' <summary>
+    ''' Clears all previously baked caches.
+    ''' </summary>
     Public Overrides Sub ClearCaches()
       MyBase.ClearCaches()
-      If Me.m_value IsNot Nothing Then
-        Me.m_value.ClearEvaluationCache()
+      If m_value IsNot Nothing Then
+        m_value.ClearEvaluationCache()
       End If
-      Me.DestroyPreviewMeshes()
+      If m_mesh IsNot Nothing Then
+        m_mesh.Dispose()
+        m_mesh = Nothing
+      End If
+      If m_wires IsNot Nothing Then
+        For Each wire In m_wires
+          wire.Dispose()
+        Next
+        m_wires = Nothing
+      End If
     End Sub
 
+    ''' <summary>
+    ''' Type of geometry.
+    ''' </summary>
     Public Overrides Property Value As SubD
       Get
         Return MyBase.Value
       End Get
       Set(value As SubD)
-        ' Assigning the same instance does nothing, so the caches are kept.
-        If Not Object.ReferenceEquals(MyBase.Value, value) Then
+        ' Assigning the same instance keeps the existing preview caches.
+        If (Not Object.ReferenceEquals(MyBase.Value, value)) Then
           MyBase.Value = value
-          If Me.m_value IsNot Nothing AndAlso Not Me.m_value.SurfaceMeshCacheExists(False, False, False) Then
-            Me.m_value.UpdateSurfaceMeshCache(True)
+
+          If m_value IsNot Nothing Then
+            ' The surface mesh cache is built only when none exists, so a value arriving with a
+            ' cache keeps it.
+            If Not m_value.SurfaceMeshCacheExists(False, False, False) Then
+              m_value.UpdateSurfaceMeshCache(True)
+            End If
           End If
-          ' Any preview meshes belonged to the previous value, so they are dropped.
-          Me.m_meshes = Nothing
+          ' Clear mesh and wire cache
+          m_mesh = Nothing
+          m_wires = Nothing
         End If
       End Set
     End Property
-
+    ''' <summary>
+    ''' Gets a value indicating whether the attached geometry is valid.
+    ''' </summary>
     Public Overrides ReadOnly Property IsValid As Boolean
       Get
-        Return Me.m_value IsNot Nothing AndAlso Me.m_value.IsValid
+        If m_value Is Nothing Then
+          Return False
+        End If
+        Return m_value.IsValid
       End Get
     End Property
-
     Public Overrides ReadOnly Property IsValidWhyNot As String
       Get
-        Return GH_Format.FormatSubDValidity(Me.m_value, "SubD")
+        Return GH_Format.FormatSubDValidity(m_value, "SubD")
       End Get
     End Property
-
     Public Overrides ReadOnly Property Boundingbox As BoundingBox
       Get
-        If Me.m_value Is Nothing Then
+        If m_value Is Nothing Then
           Return BoundingBox.Empty
         End If
-        ' This uses the accurate bounding box. ClippingBox passes False for a faster, possibly
-        ' looser box.
-        Return Me.m_value.GetBoundingBox(True)
+
+        Return m_value.GetBoundingBox(True)
       End Get
     End Property
-
     Public Overrides Function GetBoundingBox(xform As Transform) As BoundingBox
-      If Me.m_value Is Nothing Then
+      If m_value Is Nothing Then
         Return BoundingBox.Empty
       End If
-      Return Me.m_value.GetBoundingBox(xform)
-    End Function
 
+      Return m_value.GetBoundingBox(xform)
+    End Function
+    ''' <summary>
+    ''' Gets a succinct description of this object.
+    ''' </summary>
     Public Overrides Function ToString() As String
       Return GH_Format.FormatSubD(Me)
     End Function
 
+    ''' <summary>
+    ''' Gets a short, human readable description of this type of object.
+    ''' </summary>
     Public Overrides ReadOnly Property TypeDescription As String
       Get
         Return "3D SubD"
       End Get
     End Property
-
+    ''' <summary>
+    ''' Gets a short, unique name of this type of object.
+    ''' </summary>
     Public Overrides ReadOnly Property TypeName As String
       Get
         Return "SubD"
       End Get
     End Property
-
+    ''' <summary>
+    ''' Gets or sets the reference id of this instance. Note that setting the ID will
+    ''' always clear the <see cref="ObjectReference"/> cache.
+    ''' </summary>
     Public Overrides Property ReferenceID As Guid
       Get
-        Return Me.m_ref_id
+        Return m_ref_id
       End Get
       Set(value As Guid)
-        Me.m_ref_id = value
-        ' The ObjRef is kept only while its ObjectId matches the reference id.
-        If Me.m_objref IsNot Nothing AndAlso Me.m_objref.ObjectId <> Me.m_ref_id Then
-          Me.m_objref.Dispose()
-          Me.m_objref = Nothing
+        m_ref_id = value
+        ' The cached ObjRef is dropped only when it points at a different object; setting the same
+        ' id keeps it.
+        If m_objref IsNot Nothing AndAlso m_objref.ObjectId <> m_ref_id Then
+          ' Constant target geometry changed. Clear any RhinoObject & Geometry references.
+          m_objref.Dispose()
+          m_objref = Nothing
         End If
       End Set
     End Property
-
+    ''' <summary>
+    ''' Gets a value indicating whether this instance carries document geometry.
+    ''' </summary>
     Public Overrides ReadOnly Property IsGeometryLoaded As Boolean
       Get
-        Return Me.m_value IsNot Nothing
+        Return m_value IsNot Nothing
       End Get
     End Property
 
+    ''' <summary>
+    ''' Tries to load document geometry.
+    ''' </summary>
+    ''' <returns>True on success, false on failure.</returns>
     Public Overrides Function LoadGeometry() As Boolean
-      ' A stored ObjRef that has a document is reused. Otherwise loading falls back to the base
+      ' A cached ObjRef with a document takes priority; otherwise loading is left to the base
       ' class.
-      If Me.m_objref IsNot Nothing AndAlso Me.m_objref.Document IsNot Nothing Then
-        Return Me.LoadGeometry(Me.m_objref)
+      If m_objref IsNot Nothing AndAlso m_objref.Document IsNot Nothing Then
+        Return LoadGeometry(m_objref)
+      Else
+        Return MyBase.LoadGeometry()
       End If
-      Return MyBase.LoadGeometry()
     End Function
-
     Public Overrides Function LoadGeometry(doc As RhinoDoc) As Boolean
       If Me.IsReferencedGeometry Then
-        ' Only referenced geometry is reloaded from the document. Local values are reported as
-        ' they are.
-        Me.LoadGeometry(New ObjRef(doc, Me.ReferenceID))
+        ' The load result is ignored. The return value only reports whether a value is present
+        ' afterwards.
+        LoadGeometry(New ObjRef(doc, Me.ReferenceID))
       End If
-      Return Me.IsGeometryLoaded
+      Return IsGeometryLoaded
     End Function
+    Private Overloads Function LoadGeometry(objRef As ObjRef) As Boolean
+      ClearCaches()
 
-    Private Overloads Function LoadGeometry(reference As ObjRef) As Boolean
-      ' Caches are cleared first because they describe the previous geometry.
-      Me.ClearCaches()
-      ' If the incoming reference is the one already held, it must not be disposed before being
-      ' stored again.
-      If Not Object.ReferenceEquals(reference, Me.m_objref) Then
-        If Me.m_objref IsNot Nothing Then
-          Me.m_objref.Dispose()
+      ' This instance takes ownership of objRef. The previous ObjRef is disposed unless it is the
+      ' same object being passed back in.
+      If Not Object.ReferenceEquals(objRef, m_objref) Then
+        If m_objref IsNot Nothing Then
+          m_objref.Dispose()
         End If
-        Me.m_objref = reference
+
+        m_objref = objRef
       End If
-      Return GH_Convert.GetSubDFromDocument(reference.Document, reference.ObjectId, Me.m_value)
+
+      ' The document lookup's return value is the result; ClearCaches has already run, so stale
+      ' previews are gone.
+      Return GH_Convert.GetSubDFromDocument(objRef.Document, objRef.ObjectId, m_value)
     End Function
 
     Public Overrides Function Transform(xform As Transform) As IGH_GeometricGoo
-      If Not Me.IsValid Then
+      If Not IsValid Then
         Return Nothing
       End If
-      ' The rigid type is read before transforming. A reflection (RigidReversing) reverses
-      ' orientation, so the SubD is flipped back and its mesh cache is rebuilt.
-      Dim rigidType As TransformRigidType = xform.RigidType
-      Me.m_value.Transform(xform)
-      If rigidType = TransformRigidType.RigidReversing Then
-        Me.m_value.Flip()
-        Me.m_value.UpdateSurfaceMeshCache(True)
+
+      m_value.Transform(xform)
+      If m_mesh IsNot Nothing Then
+        m_mesh.Transform(xform)
       End If
-      If Me.m_meshes IsNot Nothing Then
-        ' The cached preview meshes are transformed in place instead of being regenerated. They
-        ' are flipped too for reflections.
-        For Each previewMesh As Mesh In Me.m_meshes
-          previewMesh.Transform(xform)
-          If rigidType = TransformRigidType.RigidReversing Then
-            previewMesh.Flip(True, True, False)
-          End If
+
+      If m_wires IsNot Nothing Then
+        For Each wire As Curve In m_wires
+          wire.Transform(xform)
         Next
       End If
-      ' Transformed geometry no longer matches the document object, so the reference is cut.
+
+      ' A mirror reverses orientation, so the SubD is flipped and its surface mesh cache rebuilt.
+      ' The cached mesh gets its vertex and face normals flipped, but not its face orientation.
+      If xform.RigidType = TransformRigidType.MirrorTransform Then
+        'Flip normals of m_value (not useful for meshes and wires)
+        m_value.Flip()
+        'Need to update the surface mesh cache
+        m_value.UpdateSurfaceMeshCache(True)
+        If m_mesh IsNot Nothing Then
+          m_mesh.Flip(True, True, False)
+        End If
+      End If
+
+      ' Transformed geometry no longer matches the document object, so the reference is dropped.
+      ' Only the base caches are cleared, keeping the mesh and wires that were just transformed in
+      ' place.
       Me.ReferenceID = Guid.Empty
-      ' Only the base caches are cleared, so the preview meshes that were just transformed are
-      ' kept.
       MyBase.ClearCaches()
+
       Return Me
     End Function
 
     Public Overrides Function Morph(xmorph As SpaceMorph) As IGH_GeometricGoo
-      ' The reference is cut even when the value is invalid.
-      Me.ReferenceID = Guid.Empty
-      If Not Me.IsValid Then
-        Me.ClearCaches()
+      If Not IsValid Then
         Return Nothing
       End If
-      Me.m_value.ClearEvaluationCache()
-      xmorph.Morph(Me.m_value)
-      ' Unlike Transform, a morph is not applied to the preview meshes, so all caches are
-      ' discarded.
+
+      xmorph.Morph(m_value)
+      Me.ReferenceID = Guid.Empty
+      ' Morphed geometry cannot reuse the cached mesh and wires, so all caches are cleared and
+      ' rebuilt on the next draw.
       Me.ClearCaches()
       Return Me
-    End Function
 
+    End Function
+#End Region
+
+#Region "Casting"
+    ''' <summary>
+    ''' Cast from Grasshopper type to System.SubD if requested. This
+    ''' method should return false on failure or if the interface is not supported.
+    ''' </summary>
+    ''' <param name="source">Object to evaluate. Can be null.</param>
+    ''' <returns>True on success, false on failure.</returns>
     Public Overrides Function CastFrom(source As Object) As Boolean
-      ' Caches are cleared because the cast may replace the value.
-      Me.ClearCaches()
+      ' Caches are cleared before the conversion writes into this instance.
+      ClearCaches()
+
       Return GH_Convert.ToGHSubD(source, GH_Conversion.Both, Me)
     End Function
-
+    ''' <summary>
+    ''' Cast from a sibling class of Grasshopper.Kernel.Types.* to Grasshopper.Kernel.Types.*
+    '''
+    ''' <para>For instance, if you write a class derived from <see cref="GH_GeometricGoo"/></para>
+    ''' </summary>
+    ''' <param name="target">Variable to cast to. Target type must be accessible from Grasshopper.</param>
+    ''' <returns>True on success, false on failure.</returns>
     Public Overrides Function CastTo(Of T)(ByRef target As T) As Boolean
-      ' The target is reset first, so a failed cast leaves no stale value.
+      ' The target is reset first, so every failed cast leaves Nothing in it.
       target = Nothing
-      If Me.m_value Is Nothing Then
+      If m_value Is Nothing Then
         Return False
       End If
-      ' The SubD itself is returned, not a copy. The Brep and mesh targets receive newly created
-      ' objects.
+
       If GetType(T).IsAssignableFrom(GH_TypeLib.t_rc_subd) Then
-        Dim obj As Object = Me.m_value
-        target = CType(obj, T)
+        Dim value As Object = m_value
+        target = CType(value, T)
         Return True
       End If
       If GetType(T).IsAssignableFrom(GH_TypeLib.t_rc_brep) Then
-        Dim obj As Object = Me.m_value.ToBrep(SubDToBrepOptions.DefaultUnpacked)
-        target = CType(obj, T)
+        Dim value As Object = m_value.ToBrep(SubDToBrepOptions.DefaultUnpacked)
+        target = CType(value, T)
         Return True
       End If
-      If Not GetType(T).IsAssignableFrom(GH_TypeLib.t_rc_mesh) Then
-        Return False
+      If GetType(T).IsAssignableFrom(GH_TypeLib.t_rc_mesh) Then
+        ' The mesh is built from the control net, not from the limit surface.
+        Dim value As Object = Mesh.CreateFromSubDControlNet(m_value)
+        target = CType(value, T)
+        Return True
       End If
-      ' The mesh cast uses the control net. Preview meshing uses Mesh.CreateFromSubD instead.
-      Dim obj2 As Object = Mesh.CreateFromSubDControlNet(Me.m_value)
-      target = CType(obj2, T)
-      Return True
+      Return False
     End Function
-
     Public Overrides Function ScriptVariable() As Object
-      If Me.m_value Is Nothing Then
+      If m_value Is Nothing Then
         Return Nothing
       End If
-      ' Scripts receive a shallow duplicate rather than the stored SubD.
-      Return Me.m_value.DuplicateShallow()
+      ' Scripts receive a shallow duplicate, not m_value itself.
+      Return m_value.DuplicateShallow()
     End Function
+#End Region
 
+#Region "Serialization"
     Public Overrides Function Write(writer As GH_IWriter) As Boolean
-      ' Only the id and the SubD are saved. Meshes and the ObjRef are rebuilt on demand after
-      ' loading.
+      ' Both the reference id and the geometry are stored, so Read restores a referenced SubD
+      ' together with its last geometry.
       writer.SetGuid("RefID", Me.ReferenceID)
-      GH_Convert.WriteCommonObject(Of SubD)(writer, Me.m_value)
+      GH_Convert.WriteCommonObject(writer, m_value)
       Return True
     End Function
 
     Public Overrides Function Read(reader As GH_IReader) As Boolean
-      Me.ClearCaches()
-      ' A missing RefID entry is read as local, unreferenced geometry.
-      If Not reader.TryGetGuid("RefID", Me.ReferenceID) Then
-        Me.ReferenceID = Guid.Empty
-      End If
-      GH_Convert.ReadCommonObject(Of SubD)(reader, Me.m_value)
+      ClearCaches()
+      Me.ReferenceID = reader.GetGuid("RefID")
+      GH_Convert.ReadCommonObject(reader, m_value)
       Return True
     End Function
+#End Region
 
-    Public Function BakeGeometry(doc As RhinoDoc, att As ObjectAttributes, ByRef obj_guid As Guid) As Boolean Implements IGH_BakeAwareData.BakeGeometry
-      If Me.m_value Is Nothing Then
-        Return False
-      End If
-      ' An invalid SubD is baked only if the user setting allows it.
-      If Not Me.IsValid AndAlso Not CentralSettings.UserOkayWithBakingInvalidObject("SubD") Then
-        Return False
-      End If
-      obj_guid = doc.Objects.AddSubD(Me.m_value, att)
-      Return True
-    End Function
-
+#Region " Methods "
     ''' <summary>
-    ''' Meshes are built once, while m_meshes is Nothing. They are set to an empty array first, so a
-    ''' failure below still leaves an array and later calls do not retry. With no meshing parameters
-    ''' the array stays empty. The method returns True only if some mesh has faces.
+    ''' Bake this Goo to an object guid.
     ''' </summary>
-    Private Function CreatePreviewMeshes(meshType As MeshType, parameters As MeshingParameters) As Boolean
-      If Not Me.IsGeometryLoaded Then
+    ''' <param name="doc">Document to add the baked geometry to.</param>
+    ''' <param name="att">If null, the default document attributes will be used,
+    ''' otherwise the attributes specified will be assigned to the created object.</param>
+    ''' <param name="obj_guid">Guid of object instance.</param>
+    ''' <returns>True on success, false on failure.</returns>
+    Public Overloads Function BakeGeometry(doc As RhinoDoc, att As ObjectAttributes, ByRef obj_guid As Guid) As Boolean Implements IGH_BakeAwareData.BakeGeometry
+      If m_value Is Nothing Then
         Return False
       End If
-      If Me.m_meshes Is Nothing Then
-        Me.m_meshes = Array.Empty(Of Mesh)()
-        If parameters IsNot Nothing Then
-          ' Referenced geometry reuses the document object's meshes, creating them there if none
-          ' exist.
-          If Me.IsReferencedGeometry Then
-            Using reference As ObjRef = Me.GetObjRef()
-              Dim rhinoObject As RhinoObject = reference.[Object]()
-              If rhinoObject IsNot Nothing Then
-                If rhinoObject.MeshCount(meshType, parameters) = 0 AndAlso rhinoObject.CreateMeshes(meshType, parameters, False) = 0 Then
-                  Return False
-                End If
-                Me.m_meshes = rhinoObject.GetMeshes(meshType)
-              End If
-            End Using
+      ' An invalid SubD is baked only when the user setting allows it.
+      If Not IsValid AndAlso Not CentralSettings.UserOkayWithBakingInvalidObject("SubD") Then
+        Return False
+      End If
+      obj_guid = doc.Objects.AddSubD(m_value, att)
+      Return True
+    End Function
+#End Region
+
+#Region " IGH_PreviewData Members "
+    Private Sub CreatePreviewMeshes(parameters As MeshingParameters)
+      If m_mesh Is Nothing Then
+        If m_value IsNot Nothing Then
+          ' With no meshing parameters, an empty mesh is cached. That suppresses retries until the
+          ' caches are cleared.
+          If parameters Is Nothing Then
+            m_mesh = New Mesh()
+            Return
           End If
-          ' Falls back to meshing the SubD directly when no document meshes were obtained.
-          If Me.m_meshes.Length = 0 Then
-            Dim newMesh As Mesh = Mesh.CreateFromSubD(Me.m_value)
-            If newMesh IsNot Nothing Then
-              Me.m_meshes = New Mesh() {newMesh}
-            End If
-          End If
-          ' Several meshes are merged into one so that callers handle a single mesh.
-          If Me.m_meshes.Length > 1 Then
-            Dim mesh2 As New Mesh()
-            mesh2.Append(Me.m_meshes)
-            Me.m_meshes = New Mesh() {mesh2}
-          End If
+          ' The parameters' settings are not used here; a fixed value of 4 is passed regardless.
+          m_mesh = Mesh.CreateFromSubD(m_value, Convert.ToInt32(4UI))
         End If
       End If
-      Return Me.m_meshes.Any(Function(x As Mesh) x.Faces.Count > 0)
-    End Function
-
-    Public ReadOnly Property ClippingBox As BoundingBox
+    End Sub
+    ''' <summary>
+    ''' Gets a lightweight bounding box used for clipping.
+    ''' </summary>
+    Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
-        If Not Me.IsGeometryLoaded Then
-          Return BoundingBox.Empty
+        If m_value IsNot Nothing Then
+          ' The SubD's own box takes priority; the mesh box is used only when there is no SubD
+          ' value.
+          Return m_value.GetBoundingBox(False)
         End If
-        Return Me.m_value.GetBoundingBox(False)
+
+        If m_mesh IsNot Nothing Then
+          Return m_mesh.GetBoundingBox(False)
+        End If
+
+        Return BoundingBox.Empty
       End Get
     End Property
-
-    Public Sub DrawViewportWires(args As GH_PreviewWireArgs) Implements IGH_PreviewData.DrawViewportWires
-      ' If every pen has zero thickness, there is nothing to draw.
-      If Not Me.IsGeometryLoaded OrElse args.SubDBoundaryPen.Thickness + args.SubDSmoothPen.Thickness + args.SubDCreasePen.Thickness + args.SubDNonManifoldPen.Thickness = 0.0F Then
-        Return
-      End If
-      args.Pipeline.DrawSubDWires(Me.m_value, args.SubDBoundaryPen, args.SubDSmoothPen, args.SubDCreasePen, args.SubDNonManifoldPen)
-    End Sub
-
     Public Sub DrawViewportMeshes(args As GH_PreviewMeshArgs) Implements IGH_PreviewData.DrawViewportMeshes
-      If Not Me.IsGeometryLoaded OrElse Not args.Pipeline.SupportsShading OrElse Not Me.CreatePreviewMeshes(MeshType.Preview, args.MeshingParameters) Then
+      ' Pipelines without shading draw nothing, and no mesh is built for them.
+      If Not args.Pipeline.SupportsShading Then
         Return
       End If
-      For Each previewMesh As Mesh In Me.m_meshes
-        args.Pipeline.DrawMeshShaded(previewMesh, args.Material)
-      Next
-    End Sub
 
-    Public Function GetPreviewMeshes() As Mesh() Implements IGH_PreviewMeshData.GetPreviewMeshes
-      If Not Me.CreatePreviewMeshes(MeshType.Preview, MeshingParameters.[Default]) Then
-        Return Array.Empty(Of Mesh)()
+      If m_mesh Is Nothing Then
+        CreatePreviewMeshes(args.MeshingParameters)
       End If
-      Return Me.m_meshes
-    End Function
 
-    Public Sub DestroyPreviewMeshes() Implements IGH_PreviewMeshData.DestroyPreviewMeshes
-      ' Meshes of referenced geometry come from the document object, so they are not disposed
-      ' here.
-      If Me.m_meshes IsNot Nothing AndAlso Not Me.IsReferencedGeometry Then
-        For Each previewMesh As Mesh In Me.m_meshes
-          previewMesh.Dispose()
+      If m_mesh IsNot Nothing Then
+        args.Pipeline.DrawMeshShaded(m_mesh, args.Material)
+      End If
+    End Sub
+    Public Sub DrawViewportWires(args As GH_PreviewWireArgs) Implements IGH_PreviewData.DrawViewportWires
+      ' Zero thickness skips drawing and leaves the wires unbuilt.
+      If args.Thickness = 0 Then
+        Return
+      End If
+
+      ' Wires are built from the SubD edges on first draw and kept until a cache clear or a new
+      ' value.
+      If m_wires Is Nothing AndAlso (m_value IsNot Nothing) Then
+        m_wires = m_value.DuplicateEdgeCurves()
+      End If
+
+      If m_wires IsNot Nothing Then
+        For Each w As Curve In m_wires
+          args.Pipeline.DrawCurve(w, args.Color, args.Thickness)
         Next
       End If
-      Me.m_meshes = Nothing
-    End Sub
 
+    End Sub
+#End Region
+
+#Region " IGH_PreviewMeshData Members "
+    Public Function GetPreviewMeshes() As Mesh() Implements IGH_PreviewMeshData.GetPreviewMeshes
+      If m_mesh Is Nothing Then
+        ' This never builds the mesh; it stays Nothing until a draw or a render request creates
+        ' it.
+        Return Nothing
+      End If
+
+      Return New Mesh() {m_mesh}
+    End Function
+    Public Sub DestroyPreviewMeshes() Implements IGH_PreviewMeshData.DestroyPreviewMeshes
+      If m_mesh IsNot Nothing Then
+        m_mesh.Dispose()
+        m_mesh = Nothing
+      End If
+    End Sub
+#End Region
+
+#Region " IGH_RenderAwareData Members "
     Public Sub AppendRenderGeometry(args As GH_RenderArgs, materialHint As RenderMaterial) Implements IGH_RenderAwareData.AppendRenderGeometry
-      If Not Me.CreatePreviewMeshes(MeshType.Render, args.MeshingParameters) Then
+      If m_value Is Nothing Then
         Return
       End If
-      args.AddGeometry(materialHint, Me.m_meshes)
+
+      If m_mesh Is Nothing Then
+        CreatePreviewMeshes(args.MeshingParameters)
+      End If
+
+      If m_mesh IsNot Nothing Then
+        args.AddGeometry(m_mesh, materialHint)
+      End If
     End Sub
+#End Region
 
+#Region " Proxy "
     Public Overrides Function EmitProxy() As IGH_GooProxy
-      Return New GH_SubD.GH_SubDProxy(Me)
+      Return New GH_SubDProxy(Me)
     End Function
-
-    Private m_ref_id As Guid = Guid.Empty
-
-    Protected m_meshes As Mesh()
 
     Public Class GH_SubDProxy
       Inherits GH_GooProxy(Of GH_SubD)
@@ -436,104 +551,96 @@ Namespace Grasshopper.Kernel.Types
         MyBase.New(Value)
       End Sub
 
-      ''' <summary>
-      ''' The editor fades out while the user picks. The Finally block restores it even if picking
-      ''' throws.
-      ''' </summary>
       Public Overrides Sub Construct()
         Try
+          ' FadeIn sits in Finally so the editor is restored even if the getter throws.
           Instances.DocumentEditorFadeOut()
-          Dim picked As GH_SubD = Grasshopper.Getters.GH_SubDGetter.GetSubD()
-          If picked IsNot Nothing Then
-            Me.Owner.m_value = picked.m_value
-            Me.Owner.ReferenceID = picked.ReferenceID
-            Me.Owner.LoadGeometry()
+          Dim subd As GH_SubD = Grasshopper.Getters.GH_SubDGetter.GetSubD()
+          If subd IsNot Nothing Then
+            ' The owner takes the getter's SubD instance directly, then reloads it from the
+            ' document through its reference id.
+            Owner.m_value = subd.m_value
+            Owner.ReferenceID = subd.ReferenceID
+            Owner.LoadGeometry()
           End If
         Finally
           Instances.DocumentEditorFadeIn()
         End Try
       End Sub
 
-      <Description("Object ID of referenced SubD")>
-      <Category("Reference")>
-      <DisplayName("Object ID")>
-      <RefreshProperties(RefreshProperties.All)>
+      <Category("Reference")> _
+      <DisplayName("Object ID")> _
+      <Description("Object ID of referenced SubD")> _
+      <RefreshProperties(RefreshProperties.All)> _
       Public Property ObjectID As String
         Get
-          If Me.Owner.IsReferencedGeometry Then
-            Return String.Format("{0}", Me.Owner.ReferenceID)
+          If Owner.IsReferencedGeometry Then
+            Return String.Format("{0}", Owner.ReferenceID)
           End If
           Return "none"
         End Get
         Set(value As String)
-          ' The id can be edited only on referenced geometry. Text that is not a GUID throws
-          ' before assignment and leaves the id unchanged.
-          If Me.Owner.IsReferencedGeometry Then
+          ' Only referenced geometry accepts a new id. Text that is not a Guid throws before
+          ' assignment and leaves the reference unchanged.
+          If Owner.IsReferencedGeometry Then
             Try
-              Dim id As Guid = New Guid(value)
-              Me.Owner.ReferenceID = id
-              Me.Owner.ClearCaches()
-              Me.Owner.LoadGeometry()
+              Dim id As New Guid(value)
+              Owner.ReferenceID = id
+              Owner.ClearCaches()
+              Owner.LoadGeometry()
             Catch ex As Exception
+
             End Try
           End If
         End Set
       End Property
 
-      <Description("Number of faces")>
-      <Category("Topology")>
+      <Description("Number of faces")> _
+      <Category("Topology")> _
       Public ReadOnly Property FaceCount As Integer
         Get
-          If Me.Owner.Value Is Nothing Then
-            Return 0
-          End If
-          Return Me.Owner.Value.Faces.Count
+          If Owner.Value Is Nothing Then Return 0
+          Return Owner.Value.Faces.Count
         End Get
       End Property
 
-      <Description("Number of edges")>
-      <Category("Topology")>
+      <Description("Number of edges")> _
+      <Category("Topology")> _
       Public ReadOnly Property EdgeCount As Integer
         Get
-          If Me.Owner.Value Is Nothing Then
-            Return 0
-          End If
-          Return Me.Owner.Value.Edges.Count
+          If Owner.Value Is Nothing Then Return 0
+          Return Owner.Value.Edges.Count
         End Get
       End Property
 
-      <Description("Number of vertices")>
-      <Category("Topology")>
+      <Description("Number of vertices")> _
+      <Category("Topology")> _
       Public ReadOnly Property VertexCount As Integer
         Get
-          If Me.Owner.Value Is Nothing Then
-            Return 0
-          End If
-          Return Me.Owner.Value.Vertices.Count
+          If Owner.Value Is Nothing Then Return 0
+          Return Owner.Value.Vertices.Count
         End Get
       End Property
 
-      <Description("Solid (closed) SubD")>
-      <Category("Topology")>
+      <Description("Solid (closed) SubD")> _
+      <Category("Topology")> _
       Public ReadOnly Property Solid As Boolean
         Get
-          If Me.Owner.Value Is Nothing Then
-            Return False
-          End If
-          Return Me.Owner.Value.IsSolid
+          If Owner.Value Is Nothing Then Return False
+          Return Owner.Value.IsSolid
         End Get
       End Property
 
-      <Description("Added surface area of all faces")>
-      <Category("Geometry")>
+      <Description("Added surface area of all faces")> _
+      <Category("Geometry")> _
       Public ReadOnly Property Area As String
         Get
-          If Me.Owner.Value Is Nothing Then
-            Return String.Format("{0}", Double.NaN)
-          End If
-          ' The area is computed on a Brep conversion and reported as a positive value.
-          Dim areaMassProperties As AreaMassProperties = AreaMassProperties.Compute(Me.Owner.Value.ToBrep())
-          Return String.Format("{0:0.000} {1}²", Math.Abs(areaMassProperties.Area), GH_Format.RhinoUnitSymbol())
+          If Owner.Value Is Nothing Then Return String.Format("{0}", Double.NaN)
+
+          'SubD has no Compute overload and AreaMassProperties needs a Brep.
+          Dim mp = AreaMassProperties.Compute(Owner.Value.ToBrep)
+          ' Abs keeps the reported area positive.
+          Return String.Format("{0:0.000} {1}²", System.Math.Abs(mp.Area), GH_Format.RhinoUnitSymbol())
         End Get
       End Property
 
@@ -541,17 +648,17 @@ Namespace Grasshopper.Kernel.Types
       <Category("Geometry")>
       Public ReadOnly Property Volume As String
         Get
-          If Me.Owner.Value Is Nothing Then
-            Return String.Format("{0}", Double.NaN)
-          End If
-          ' Volume is reported only for solid SubDs.
-          If Not Me.Solid Then
-            Return "Non-solid SubD"
-          End If
-          Dim volumeMassProperties As VolumeMassProperties = VolumeMassProperties.Compute(Me.Owner.Value.ToBrep())
-          Return String.Format("{0:0.000} {1}³", volumeMassProperties.Volume, GH_Format.RhinoUnitSymbol())
+          If Owner.Value Is Nothing Then Return String.Format("{0}", Double.NaN)
+          ' A non-solid SubD reports a message instead of a volume.
+          If Not Me.Solid Then Return "Non-solid SubD"
+
+          'SubD has no Compute overload and VolumeMassProperties needs a Brep.
+          Dim mp = VolumeMassProperties.Compute(Owner.Value.ToBrep)
+          Return String.Format("{0:0.000} {1}³", mp.Volume, GH_Format.RhinoUnitSymbol())
         End Get
       End Property
     End Class
+#End Region
+
   End Class
 End Namespace

@@ -1,57 +1,71 @@
-Option Strict On
-Option Explicit On
-Option Infer Off
-
-Imports System.Globalization
+#Region "Usings"
 Imports Grasshopper.Kernel.Types
+
+#End Region
 
 Namespace Grasshopper.Rhinoceros.Annotations
   ''' <summary>
-  ''' A string value used as a .NET date and time format pattern and compared by its text.
+  ''' Wraps a date-time format string.
   ''' </summary>
   <TypeName("Date Time Format")>
   <TypeDescription("Date Time Format")>
   Public NotInheritable Class AnnotationDateTimeFormat
     Inherits GH_String
 
+#Region "Equality"
+
+    ''' <summary>
+    ''' Agrees with Equals: equal values give equal hashes, and a null Value hashes to 0.
+    ''' </summary>
     Public Overrides Function GetHashCode() As Integer
-      ' A missing value hashes to 0.
-      Return If(Value?.GetHashCode(), 0)
+      If Value Is Nothing Then Return 0
+      Return Value.GetHashCode()
     End Function
 
-    Public Overrides Function Equals(other As Object) As Boolean
+    Public Overloads Overrides Function Equals(other As Object) As Boolean
+      ' Any object that is not an AnnotationDateTimeFormat, including a plain GH_String, is
+      ' unequal.
       Return Equals(TryCast(other, AnnotationDateTimeFormat))
     End Function
 
     Public Overloads Function Equals(other As AnnotationDateTimeFormat) As Boolean
-      If ReferenceEquals(Me, other) Then Return True
       If other Is Nothing Then Return False
-      Return (Me.Value = other.Value)
+      ' Ordinal and case-sensitive, so "yyyy" and "YYYY" differ, while two null values are equal.
+      Return String.Equals(Value, other.Value, StringComparison.Ordinal)
     End Function
 
+#End Region
+
+#Region "Display"
+
+    ''' <summary>
+    ''' Gets the preview of the format applied to the display time.
+    ''' </summary>
     Public ReadOnly Property DisplayName As String
       Get
-        ' The invariant culture keeps month names, day names and AM/PM in English whatever the
-        ' user's locale.
-        Return DisplayDateTime.ToString(Me.Value.ToString(), CultureInfo.InvariantCulture)
+        ' An empty format previews as empty. An invalid format string falls back to its raw text.
+        If String.IsNullOrEmpty(Value) Then Return String.Empty
+        Try
+          ' DisplayDateTime is Shared and set once to DateTime.Now, so every preview uses the same
+          ' moment until it is reassigned.
+          Return DisplayDateTime.ToString(Value)
+        Catch ex As FormatException
+          Return Value
+        End Try
       End Get
     End Property
 
-    Friend Shared Property DisplayDateTime As DateTime
-      Get
-        Return _DisplayDateTime.Value
-      End Get
-      Set(value As DateTime)
-        _DisplayDateTime.Value = value
-      End Set
-    End Property
     ''' <summary>
-    ''' Each thread has its own preview time, starting at DateTime.Now when that thread first reads
-    ''' it. Setting it on one thread leaves the others unchanged.
+    ''' The time used to preview the formats (the computer time).
     ''' </summary>
-    Private Shared ReadOnly _DisplayDateTime As New Threading.ThreadLocal(Of DateTime)(Function() DateTime.Now)
+    Friend Shared Property DisplayDateTime As DateTime = DateTime.Now
+
+#End Region
+
+#Region "Initialization"
 
     Public Sub New()
+      MyBase.New()
     End Sub
 
     Public Sub New(value As GH_String)
@@ -59,26 +73,23 @@ Namespace Grasshopper.Rhinoceros.Annotations
     End Sub
 
     Public Sub New(value As String)
-      MyBase.New(New GH_String(value))
+      MyBase.New(value)
     End Sub
 
+#End Region
+
+#Region "Casting"
+
     Public Overrides Function Duplicate() As IGH_Goo
-      Return New AnnotationDateTimeFormat(Me.Value)
+      ' Copies Value into a new instance, keeping the derived type.
+      Return New AnnotationDateTimeFormat(Value)
     End Function
 
     Public Overrides Function CastFrom(source As Object) As Boolean
-      Dim temp As GH_String = TryCast(source, GH_String)
-      If temp IsNot Nothing Then
-        Me.Value = temp.Value
-        Return True
-      End If
-      Dim str As String = TryCast(source, String)
-      If str IsNot Nothing Then
-        Me.Value = str
-        Return True
-      End If
-      Return False
+      Return MyBase.CastFrom(source)
     End Function
+
+#End Region
 
   End Class
 End Namespace

@@ -1,86 +1,263 @@
+Imports System
 Imports System.Collections.Generic
-Imports System.Linq
+Imports System.Runtime.InteropServices
+Imports System.Security
+
 Imports Grasshopper.Kernel
 Imports Grasshopper.Kernel.Equivalence
-Imports Grasshopper.Rhinoceros
+Imports Grasshopper.Kernel.Types
 
 Imports Rhino
+Imports Rhino.FileIO
+Imports Rhino.Render
 Imports Rhino.Display
 Imports Rhino.DocObjects
-Imports Rhino.Render
-Imports Rhino.Render.Fields
 
 Namespace Grasshopper.Rhinoceros.Render
   ''' <summary>
-  ''' Representation of material used in the Rhino model.
+  ''' Rhino RenderMaterial
   ''' </summary>
-  <Kernel.Types.TypeName("Model Material")>
-  <Kernel.Types.TypeDescription("Rhino model material")>
-  Public NotInheritable Class ModelRenderMaterial : Inherits ModelRenderContent : Implements IGH_BakeAwareData
-    Public Function ToAttributes() As Attributes
-      ' Returns a separate Attributes object rather than the stored one.
-      Return CType(Attribs.Clone, Attributes)
+  <TypeName("Model Material")>
+  <TypeDescription("Rhino model material")>
+  Public NotInheritable Class ModelRenderMaterial
+    Inherits ModelRenderContent
+    Implements IGH_BakeAwareData
+
+
+#Region "attributes"
+
+
+    ''' <summary>
+    ''' Null-able <see cref="ModelRenderMaterial"/> attributes.
+    ''' </summary>
+    Public Shadows Class Attributes
+      Inherits ModelRenderContent.Attributes
+      Implements IEquatable(Of Attributes), IEquivatable(Of Attributes)
+
+      ''' <summary>
+      ''' Create new, default <see cref="Attributes"/>.
+      ''' </summary>
+      Public Sub New()
+      End Sub
+      Friend Sub New(ByVal renderMaterial As RenderMaterial)
+        MyBase.New(renderMaterial)
+      End Sub
+
+      ''' <summary>
+      ''' Cast to <see cref="RenderMaterial"/>.
+      ''' </summary>
+      Public Property RenderMaterial As RenderMaterial
+        Get
+          Return DirectCast(MyBase.RenderContent, RenderMaterial)
+        End Get
+        Set(value As RenderMaterial)
+          Me.RenderContent = value
+        End Set
+      End Property
+
+      Private Overloads Function Equals(other As Attributes) As Boolean Implements IEquatable(Of Attributes).Equals
+        Return MyBase.Equivalents(other, EquivalenceComparisons.DefaultEquivalence)
+      End Function
+      Protected Overrides Overloads Function Equals(other As Object, comparer As System.Collections.IEqualityComparer) As Boolean
+        Return MyBase.Equivalents(TryCast(other, Grasshopper.Rhinoceros.Render.ModelRenderMaterial.Attributes), EquivalenceComparisons.AsEquivalenceComparer(comparer))
+      End Function
+      Friend Overloads Function Equivalents(other As Attributes, comparer As IEquivalenceComparer) As Boolean
+        Return MyBase.Equivalents(other, comparer)
+      End Function
+      Private Function IEquivatable_Equivalents(other As Attributes, comparer As IEquivalenceComparer) As Boolean Implements IEquivatable(Of Attributes).Equivalents
+        Return Me.Equivalents(other, comparer)
+      End Function
+
+      ''' <inheritdoc/>
+      Public Overrides Function ToModelData() As ModelData
+        Return New ModelRenderMaterial(DirectCast(Me.Clone, Attributes))
+      End Function
+
+      ''' <inheritdoc/>
+      Public Overrides Function ToString() As String
+        If Me.Id = Grasshopper.Rhinoceros.Render.ModelRenderMaterial.Default.Id Then
+          Return "Default Material"
+        End If
+        Return MyBase.ToString
+      End Function
+
+      ''' <summary>
+      ''' Cast an model render material name to <see cref="Attributes"/>.
+      ''' </summary>
+      Public Shared Widening Operator CType(path As String) As Attributes
+        If path Is Nothing Then Return Nothing
+        Return New Attributes() With {.Path = CType(path, ModelContentName)}
+      End Operator
+
+      Private Shared Function ToColor4f(rgba As ColorRGBA) As Color4f
+        Return New Color4f(CSng(rgba.R), CSng(rgba.G), CSng(rgba.B), CSng(rgba.A))
+      End Function
+      Friend Shared Shadows Function From(color As ColorRGBA, Optional name As String = Nothing) As Attributes
+        Dim diffuse As Color4f = ToColor4f(color)
+        ' Emission follows the diffuse hue at half its saturation and a quarter of its lightness,
+        ' so a coloured material keeps a dim glow of the same hue.
+        Dim hsl As ColorHSL = ColorHSL.CreateFromRGBA(color)
+        ' Inspired by diffuse color
+        Dim emission As Color4f = ToColor4f(ColorRGBA.CreateFromHSL(New ColorHSL(hsl.H, 0.5 * hsl.S, 0.25 * hsl.L)))
+        ' Alpha is stored as transparency. For example, alpha 0.8 gives transparency 0.2.
+        Dim transparency As Double = 1 - diffuse.A
+
+        Dim rc As RenderMaterial = DirectCast(RenderContentType.NewContentFromTypeId(ContentUuids.BasicMaterialType), RenderMaterial)
+        rc.Fields.Set("diffuse"                 , diffuse         )
+        rc.Fields.Set("shine"                   ,            0.5  )
+        rc.Fields.Set("specular"                , Color4f.Black   )
+        rc.Fields.Set("transparency"            , transparency    )
+        rc.Fields.Set("transparency-color"      , diffuse         )
+        rc.Fields.Set("emission"                , emission        )
+        rc.Fields.Set("reflectivity"            ,          0.5    )
+        rc.Fields.Set("reflectivity-color"      , diffuse         )
+        ' The IOR stays at 1.0 below half transparency; above it the IOR is transparency + 0.52.
+        ' For example, transparency 0.8 gives 1.32.
+        rc.Fields.Set("ior"                     , If(transparency < 0.5 , 1.0 , transparency + 0.52))
+        rc.Fields.Set("polish-amount"           , 1.0)
+        rc.Fields.Set("clarity-amount"          , 1.0)
+        rc.Fields.Set("fresnel-enabled"         , True)
+
+        ' This flag marks the material as colour-derived. SubPushContent refuses to push any
+        ' material where it is True.
+        rc.Fields.Add("gh-display-material"     , True)
+
+        Return New Attributes(rc) With {._Path = name}
+      End Function
+      Friend Shared Shadows Function From(material As Material, Optional document As RhinoDoc = Nothing) As Attributes
+
+        If material Is Nothing Then Return Nothing
+
+        ' The material's own document wins over the argument. The argument is only used when the
+        ' material reports none.
+        document = If(ModelComponentExtension.Document(material), document)
+        ' System components such as the default material may convert without a document; any other
+        ' material needs one.
+        If Not material.IsSystemComponent AndAlso document Is Nothing Then
+          Throw New InvalidCastException("Input material has no Document")
+        End If
+
+        Dim attributes As Attributes
+        ' An empty instance id means no render material is linked, so the converted one is flagged
+        ' as a display material.
+        If material.RenderMaterialInstanceId = Guid.Empty Then
+          attributes = From(material.RenderMaterial, document) : attributes.RenderMaterial.Fields.Add("gh-display-material", True)
+        ElseIf material.RenderMaterialInstanceId = material.Id Then
+          attributes = From(material.RenderMaterial, document)
+        Else
+          attributes = DirectCast(CType(material.RenderMaterial, ModelRenderMaterial).Attribs.Clone(), Attributes)
+        End If
+
+        ' The name always comes from the material itself, whichever branch ran.
+        attributes.Path = ModelContentName.From(material)
+
+        Return attributes
+
+      End Function
+      Friend Shared Shadows Function From(renderMaterial As RenderMaterial, Optional document As RhinoDoc = Nothing) As Attributes
+
+        If renderMaterial Is Nothing Then Return Nothing
+
+        Return New Attributes() With {.Path = CType(renderMaterial.Name, ModelContentName),
+                                      .Notes = renderMaterial.Notes,
+                                      .Tags = CType(renderMaterial.Tags, ModelTags),
+                                      .RenderMaterial = renderMaterial}
+
+      End Function
+
+    End Class
+
+    Private Shared ReadOnly _DefaultAttribs As New Attributes()
+    ''' <summary>
+    ''' The fixed runtime id keeps Default recognisable. ToString, TypeName, Name and SubPushContent
+    ''' all compare against this Id.
+    ''' </summary>
+    Private Shared ReadOnly _Default As New ModelRenderMaterial(New Attributes() With {
+      .RuntimeId = CType(New Guid("{CF2BE1DE-B81C-4D69-9418-DDE91D266086}"), ModelContentId),
+      .RenderMaterial = RenderMaterial.FromMaterial(Material.DefaultMaterial, Nothing)
+    })
+    ''' <summary>
+    ''' Unset is the very same instance as Default, not a copy.
+    ''' </summary>
+    Private Shared ReadOnly _Unset As ModelRenderMaterial = _Default
+    Friend Shared Function FromIndex(document As RhinoDoc, index As Integer) As ModelRenderMaterial
+      ' Any negative index maps to Unset. A missing document or an index past the table end gives
+      ' Nothing.
+      If index < 0 Then Return Unset
+      If document IsNot Nothing AndAlso index < document.Materials.Count Then
+        Return document.Materials(index)
+      Else
+        Return Nothing
+      End If
     End Function
 
+    ''' <summary>
+    ''' Convert to <see cref="Attributes"/>
+    ''' </summary>
+    ''' <returns>A new attributes object with a deep clone of the attribute properties.</returns>
+    Public Function ToAttributes() As Attributes
+      Return DirectCast(Me.Attribs.Clone(), Attributes)
+    End Function
+
+
+#End Region
+
+
+#Region "model"
+
+
+    ''' <inheritdoc/>
+    ''' <summary>
+    ''' Create a new empty <see cref="ModelRenderMaterial"/>.
+    ''' </summary>
+    Public Sub New()
+      MyBase.New(_DefaultAttribs)
+    End Sub
+    ''' <inheritdoc/>
+    ''' <summary>
+    ''' Create a new <see cref="ModelRenderMaterial"/>.
+    ''' </summary>
+    Public Sub New(attributes As Attributes)
+      MyBase.New(attributes)
+    End Sub
+    ''' <inheritdoc/>
+    ''' <summary>
+    ''' Get a cast of <see cref="Attribs"/> to <see cref="Attributes"/>
+    ''' </summary>
     Protected Shadows Property Attribs As Attributes
       Get
-        Return CType(MyBase.Attribs, Attributes)
+        Return DirectCast(MyBase.Attribs, Attributes)
       End Get
       Set(value As Attributes)
         MyBase.Attribs = value
       End Set
     End Property
+
+    ''' <inheritdoc/>
+    Public Sub New(material As Material)
+      Me.New(Attributes.From(material))
+    End Sub
+    ''' <inheritdoc/>
+    Public Sub New(renderMaterial As RenderMaterial)
+      Me.New(Attributes.From(renderMaterial))
+    End Sub
+    ''' <inheritdoc/>
+    Public Sub New(id As Guid)
+      MyBase.New(_DefaultAttribs, id)
+    End Sub
+
     Protected Overrides ReadOnly Property DefaultAttributes As ModelData.Attributes
       Get
         Return _DefaultAttribs
       End Get
     End Property
-    Public Sub New()
-      MyBase.New(_DefaultAttribs)
-    End Sub
-    Public Sub New(attributes As Attributes)
-      MyBase.New(attributes)
-    End Sub
-    Public Sub New(material As Material)
-      MyBase.New(Attributes.From(material))
-    End Sub
-    Public Sub New(renderMaterial As RenderMaterial)
-      MyBase.New(Attributes.From(renderMaterial))
-    End Sub
-    Public Sub New(id As Guid)
-      MyBase.New(_DefaultAttribs, id)
-    End Sub
-    Friend Shared Function FromIndex(document As RhinoDoc, index As Integer) As ModelRenderMaterial
-      ' A negative index means the default material. An index past the table, or a missing
-      ' document, gives Nothing.
-      If index < 0 Then
-        Return [Default]
-      ElseIf document IsNot Nothing AndAlso index < document.Materials.Count Then
-        Return CType(document.Materials(index), ModelRenderMaterial)
-      End If
-      Return Nothing
-    End Function
-    Shared Sub New()
-      AddHandler RhinoApp.Closing, AddressOf Finalizer
-    End Sub
-    Private Shared Sub Finalizer(sender As Object, args As EventArgs)
-      RemoveHandler RhinoApp.Closing, AddressOf Finalizer
-      ' Drops the shared default's render content when the application closes. The handler removes
-      ' itself first so this runs only once. After this, AsRenderMaterial can return Nothing.
-      _Default.Attribs.RenderMaterial = Nothing
-    End Sub
-
-    Friend Shared ReadOnly _DefaultAttribs As New Attributes ' Default Raw Attributes
-    Private Shared ReadOnly _Default As ModelRenderMaterial = New Attributes With {
-      .RuntimeId = CType(New Guid("{DEFADEFA-DEFA-DEFA-DEFA-DEFADEFADEFA}"), ModelContentId), ._Path = "(Default Material)", .RenderMaterial = TryCast(RenderContent.FromId(Nothing, New Guid("{DEFADEFA-DEFA-DEFA-DEFA-DEFADEFADEFA}")), RenderMaterial)
-    }
-    ''' <summary>
-    ''' Shared fields initialise in textual order, so this must stay below _Default; placed above
-    ''' it, Unset would capture Nothing.
-    ''' </summary>
-    Private Shared ReadOnly _Unset As ModelRenderMaterial = [Default]
-    Private Shared ReadOnly SharedContentEnabler As Grasshopper.Rhinoceros.ModelContentEnabler = Grasshopper.Rhinoceros.ModelContentEnabler.Add(Of ModelContentEnabler)(GetType(RenderMaterial), New ModelContentEnabler())
-
+    Friend ReadOnly Property IsNone As Boolean
+      Get
+        ' Compares by reference, not by value, so only instances built on the default's own
+        ' attributes object count as none.
+        Return Attribs Is [Default].Attribs
+      End Get
+    End Property
     Friend Shared ReadOnly Property [Default] As ModelRenderMaterial
       Get
         Return _Default
@@ -92,9 +269,20 @@ Namespace Grasshopper.Rhinoceros.Render
       End Get
     End Property
 
+
+#End Region
+
+
+#Region "conversion"
+
+
     Public Shared Widening Operator CType(attributes As Attributes) As ModelRenderMaterial
-      Return If(attributes Is Nothing, Nothing, New ModelRenderMaterial(attributes))
+      If attributes Is Nothing Then Return Nothing
+      Return New ModelRenderMaterial(attributes)
     End Operator
+    ''' <summary>
+    ''' Cast a name of a material in the current Document.
+    ''' </summary>
     Public Shared Widening Operator CType(path As String) As ModelRenderMaterial
       Return CType(CType(path, Attributes), ModelRenderMaterial)
     End Operator
@@ -102,385 +290,385 @@ Namespace Grasshopper.Rhinoceros.Render
       Return CType(Attributes.From(rgba), ModelRenderMaterial)
     End Operator
     ''' <summary>
-    ''' Deleted materials and those from reference models give Nothing, and the default material
-    ''' gives the shared Default. A material without a document is copied. Otherwise it resolves
-    ''' through the manifest and throws InvalidCastException when missing.
+    ''' Cast a material to a <see cref="ModelRenderMaterial"/>.
     ''' </summary>
     Public Shared Widening Operator CType(material As Material) As ModelRenderMaterial
+
       If material Is Nothing Then Return Nothing
       If material.IsDeleted Then Return Nothing
       If material.IsDefaultMaterial Then Return [Default]
+      ' Materials from reference models are not converted.
       If material.ReferenceModelSerialNumber <> 0 Then Return Nothing
-      Dim document As RhinoDoc = material.Document
-      If document Is Nothing Then Return CType(Attributes.From(material), ModelRenderMaterial)
-      Dim material_ As ModelRenderMaterial = Nothing
-      If Not ModelManifest.TryGetReferenceOfMaterial(document, material, material_) Then Throw New InvalidCastException($"{material.Id} not found")
-      Return material_
+
+      Dim document As RhinoDoc = ModelComponentExtension.Document(material)
+      ' A material outside any document is converted by value instead of being looked up.
+      If document Is Nothing Then
+        Return Attributes.From(material)
+      End If
+
+      Dim reference As ModelRenderMaterial = Nothing
+      ' A document material must be found in the manifest, otherwise the cast throws rather than
+      ' returning Nothing.
+      If Not ModelManifest.TryGetReferenceOfMaterial(document, material, reference) Then
+        Throw New InvalidCastException($"{material.Id} not found")
+      End If
+      Return reference
     End Operator
+    ''' <summary>
+    ''' Cast a single render-material to a <see cref="ModelRenderMaterial"/>.
+    ''' </summary>
     Public Shared Widening Operator CType(renderMaterial As RenderMaterial) As ModelRenderMaterial
+
       If renderMaterial Is Nothing Then Return Nothing
-      If renderMaterial.IsDefaultInstance Then Return [Default]
-      ' Reference and document-less render materials are copied rather than resolved through the
-      ' manifest.
-      If renderMaterial.IsReference Then Return CType(Attributes.From(renderMaterial), ModelRenderMaterial)
+      ' Reference render materials are converted by value and never looked up in their document.
+      If renderMaterial.IsReference Then Return Attributes.From(renderMaterial)
+
       Dim document As RhinoDoc = renderMaterial.DocumentOwner
-      If document Is Nothing Then Return CType(Attributes.From(renderMaterial), ModelRenderMaterial)
-      Dim material_ As ModelRenderMaterial = Nothing
-      If Not ModelManifest.TryGetReference(document, renderMaterial.Id, material_) Then Throw New InvalidCastException($"{renderMaterial.Id} not found")
-      Return material_
+      If document Is Nothing Then Return Attributes.From(renderMaterial)
+
+      Dim reference As ModelRenderMaterial = Nothing
+      If Not ModelManifest.TryGetReference(Of ModelRenderMaterial)(document, renderMaterial.Id, reference) Then
+        Throw New InvalidCastException($"{renderMaterial.Id} not found")
+      End If
+      Return reference
+
     End Operator
 
     Friend Function AsRenderMaterial() As RenderMaterial
-      ' Falls back to the shared default's render content.
-      Return If(Attribs.RenderMaterial, [Default].AsRenderMaterial)
+      ' Without its own render material, this falls back to the default material's one.
+      Return If(Attribs.RenderMaterial, Unset.AsRenderMaterial)
     End Function
-    Friend Function ToRenderMaterial(Optional document As RhinoDoc = Nothing) As RenderMaterial
-      Dim renderMaterial As RenderMaterial = AsRenderMaterial()
-      ' A copy, so naming and associating it leaves the stored content unchanged.
-      Dim copy As RenderMaterial = CType(renderMaterial?.MakeCopy, RenderMaterial)
-      If copy Is Nothing Then
-        copy = CType(RenderContentType.NewContentFromTypeId(ContentUuids.BasicMaterialType, document), RenderMaterial)
-      Else
-        copy.DocumentAssoc = document
+    Friend Function ToRenderMaterial(Optional target As RenderMaterial = Nothing) As RenderMaterial
+      Dim source As RenderMaterial = AsRenderMaterial
+      If target Is Nothing Then
+        ' With no target, the source is copied, or a new basic material is made. With a target,
+        ' the target is matched to the source in place.
+        target = DirectCast(If(DirectCast(source, RenderContent)?.MakeCopy(), CType(RenderContentType.NewContentFromTypeId(ContentUuids.BasicMaterialType), RenderContent)), RenderMaterial)
+      ElseIf source IsNot Nothing Then
+        target.MatchData(source)
       End If
-      copy.Name = CStr(Path)
-      If Notes IsNot Nothing Then
-        copy.Notes = Notes
-      End If
-      ' Notes and tags overwrite the copy only when set.
-      If Not Tags.IsDefault Then
-        copy.Tags = CStr(Tags)
-      End If
-      Return copy
+      ' Name is always overwritten. Notes and Tags are only written when set, so a target keeps
+      ' its own values otherwise.
+      target.Name = CStr(Path)
+      If Notes IsNot Nothing Then target.Notes = Notes
+      If Not Tags.IsDefault Then target.Tags = CStr(Tags)
+      Return target
     End Function
+
     Friend Function ToDisplayMaterial() As DisplayMaterial
-      Dim renderMaterial As RenderMaterial = AsRenderMaterial()
-      ' Textures are skipped, so no texture generation occurs for display.
-      If renderMaterial IsNot Nothing Then Return New DisplayMaterial(renderMaterial.ToMaterial(RenderTexture.TextureGeneration.Skip))
-      Return Nothing
+      Dim material As RenderMaterial = AsRenderMaterial()
+      ' Textures are skipped because only a display material is needed.
+      Return If(material Is Nothing, Nothing, New DisplayMaterial(material.ToMaterial(RenderTexture.TextureGeneration.Skip)))
     End Function
-    Public Shared Function Cast(source As Object) As ModelRenderMaterial
-      Dim content As ModelRenderMaterial = ModelContent.Cast(Of Attributes, ModelRenderMaterial)(source)
-      If content IsNot Nothing Then
-        Return content
-      ElseIf GetType(Kernel.Types.GH_Colour).IsAssignableFrom(source.GetType) Then
-        Return Attributes.From(CType(CType(source, Kernel.Types.GH_Colour).Value, ColorRGBA))
-      ElseIf GetType(Kernel.Types.GH_Material).IsAssignableFrom(source.GetType) Then
-        Dim renderMaterial As RenderMaterial = CType(source, Kernel.Types.GH_Material).MaterialBestGuess()
-        If renderMaterial Is Nothing Then
-          Return Nothing
-        Else
-          Return New Attributes(renderMaterial)
-        End If
+
+
+    Public Shared Shadows Function Cast(source As Object) As ModelRenderMaterial
+
+      ' Cast to ModelRenderMaterial.
+      Dim model As ModelRenderMaterial = ModelContent.Cast(Of Attributes, ModelRenderMaterial)(source)
+      If model IsNot Nothing Then Return model
+
+      If GetType(GH_Colour).IsAssignableFrom(source.GetType) Then
+        ' Cast GH_Colour to ModelRenderMaterial.
+        Return CType(Attributes.From(CType(DirectCast(source, GH_Colour).Value, ColorRGBA)), ModelRenderMaterial)
       End If
+
+      If GetType(GH_Material).IsAssignableFrom(source.GetType) Then
+        ' Cast GH_Material to ModelRenderMaterial.
+        Dim grasshopper As RenderMaterial = DirectCast(source, GH_Material).MaterialBestGuess
+        If grasshopper Is Nothing Then Return Nothing
+        Return New Attributes(grasshopper)
+      End If
+
+      ' Invalid cast
       Return Nothing
+
     End Function
-    Friend ReadOnly Property IsNone As Boolean
-      Get
-        ' Compares by reference, not by value, so only instances built on the default's own
-        ' attributes object count as none.
-        Return Attribs Is [Default].Attribs
-      End Get
-    End Property
-    Friend ReadOnly Property IsCustom As Boolean
-      Get
-        ' Unnamed and not the default.
-        Return Path.IsDefaultOrEmpty AndAlso Not IsNone
-      End Get
-    End Property
+
+
+#End Region
+
+
+#Region "metadata"
 
     Public Overrides ReadOnly Property TypeName As String
       Get
-        ' The default's id is checked first, so the default never reports a display or subtype
-        ' name.
-        If Id = [Default].Id Then Return "Model Material"
-        If IsDisplayMaterial Then Return "Display Material"
-        Dim subtype As String = Attribs.RenderContent?.TypeName
-        If String.IsNullOrEmpty(subtype) Then
-          Return MyBase.TypeName
-        Else
-          Return $"Model {subtype} Material"
-        End If
+        If Me.Id = [Default].Id Then Return "Model Default Material"
+        If IsDisplayMaterial = True Then Return "Display Material"
+        Dim ct As String = Attribs.RenderContent?.TypeName : If Not String.IsNullOrEmpty(ct) Then Return $"Model {ct} Material" Else Return MyBase.TypeName
       End Get
     End Property
     Public Overrides ReadOnly Property Name As ModelContentName
       Get
-        Dim name_ As ModelContentName = MyBase.Name
-        If Not name_.IsDefault Then Return name_
-        ' Falls back to the default's name, then to the display colour, then to empty.
-        If Id = [Default].Id Then Return [Default].Name
-        Dim rgba As ColorRGBA? = DisplayColor
-        If rgba.HasValue Then
-          Return Kernel.GH_Format.FormatColour(CType(rgba.Value, Drawing.Color))
-        Else
-          Return ModelContentName.Empty
-        End If
+        Dim baseName As ModelContentName = MyBase.Name : If Not baseName.IsDefault Then Return baseName
+        If Me.Id = [Default].Id Then Return ModelContentName.Empty
+        ' An unnamed material is named after its display colour. The default material stays
+        ' unnamed.
+        Dim color As ColorRGBA? = DisplayColor : If color.HasValue Then Return CType(GH_Format.FormatColour(CType(color.Value, System.Drawing.Color)), ModelContentName)
+        Return ModelContentName.Empty
       End Get
     End Property
     Friend ReadOnly Property DisplayColor As ColorRGBA?
       Get
-        If Attribs.RenderContent IsNot Nothing Then
-          Dim color As Color4f
-          ' Both lookups ignore failure. A missing "diffuse" leaves a zeroed colour, and a missing
-          ' "transparency" leaves alpha at 1. For example, transparency 0.25 gives alpha 0.75.
-          Attribs.RenderContent.Fields.TryGetValue("diffuse", color)
-          Dim transparency As Double = 0
-          Attribs.RenderContent.Fields.TryGetValue("transparency", transparency)
-          Return New ColorRGBA(color.R, color.G, color.B, 1 - transparency)
-        End If
-        Return Nothing
+        If Attribs.RenderContent Is Nothing Then Return Nothing
+        ' Missing fields leave a zero diffuse and zero transparency, so the result is opaque
+        ' black.
+        Dim diffuse As Color4f : Attribs.RenderContent.Fields.TryGetValue("diffuse", diffuse)
+        Dim tr As Double = 0 : Attribs.RenderContent.Fields.TryGetValue("transparency", tr)
+        ' The diffuse alpha is ignored; alpha comes from transparency. For example, transparency
+        ' 0.25 gives alpha 0.75.
+        Return New ColorRGBA(diffuse.R, diffuse.G, diffuse.B, 1 - tr)
+
       End Get
     End Property
+
+#End Region
+
+
+#Region "baking"
+
+
+    ''' <summary>
+    ''' Nothing means there is no render material. False means the flag field is absent.
+    ''' </summary>
     Private ReadOnly Property IsDisplayMaterial As Boolean?
       Get
-        ' Three-state result: Nothing without render content, and False when the marker field is
-        ' absent. In an If test, Nothing behaves as False.
         If Attribs.RenderMaterial Is Nothing Then Return Nothing
-        Dim value As Boolean = False
-        If Not Attribs.RenderMaterial.Fields.TryGetValue(".gh-display-material", value) Then Return False
+        Dim value As Boolean = False : If Not Attribs.RenderMaterial.Fields.TryGetValue("gh-display-material", value) Then Return False
         Return value
+
       End Get
     End Property
+    Private Function BakeGeometry(doc As RhinoDoc,
+                                  att As ObjectAttributes,
+                                  ByRef obj_guid As Guid) As Boolean Implements IGH_BakeAwareData.BakeGeometry
 
-    Private Function BakeGeometry(doc As RhinoDoc, att As ObjectAttributes, ByRef obj_guid As Guid) As Boolean Implements IGH_BakeAwareData.BakeGeometry
-      If Not IsValid AndAlso Not CentralSettings.UserOkayWithBakingInvalidObject(TypeName.ToLowerInvariant) Then Return False
-      Dim context As PushContentContext = PushContentContext.Bake.Content(doc, Nothing)
-      Dim externalId As String = Nothing
-      If Not CType(Me, ModelContent).PushContent(context, externalId) Then Return False
-      If System.Guid.TryParse(externalId, obj_guid) Then
-        ContentEnabler.TrackContent(RenderContent.FromId(doc, obj_guid), Nothing)
-      End If
-      ' Success requires both a successful push and a non-empty parsed id.
-      Return obj_guid <> Guid.Empty
+      ' An invalid material is only baked if the user agrees.
+      If Not Me.IsValid AndAlso Not CentralSettings.UserOkayWithBakingInvalidObject(Me.TypeName.ToLowerInvariant) Then Return False
+      Dim context As PushContentContext = PushContentContext.Bake.Content(doc, att)
+      Dim value As String = Nothing : If Me.PushContent(context, value) Then obj_guid = Guid.Parse(value)
+      ' Success requires a non-empty id. The default material reports its own Id here.
+      Return (obj_guid <> Guid.Empty)
+
     End Function
 
+#End Region
+
+
+#Region "push"
+
+
     Friend Overrides Sub GetReferences(references As ISet(Of ModelContentId))
+      ' Only a known runtime id is registered as a reference.
       If Attribs.RuntimeId.HasValue Then references.Add(Attribs.RuntimeId.Value)
     End Sub
     Friend Function PushReference(context As PushContentContext, material As Material) As Boolean
-      If Attribs.RenderMaterial Is Nothing Then
-        If Path.IsDefault Then Return False
-        ' With no render content but a name, the material resets to the default before being
-        ' linked by name. With no name either, there is nothing to reference.
-        material.CopyFrom(Rhino.DocObjects.Material.DefaultMaterial)
+
+      ' The default material is never written to the table (see SubPushContent), so it is copied
+      ' as the host's default material, as an unset one is; a named one keeps its name.
+      If Attribs.RenderMaterial Is Nothing OrElse Id = [Default].Id Then
+        material.CopyFrom(Material.DefaultMaterial)
+        If Not Path.IsDefault AndAlso Path <> [Default].Path Then
+          material.Name = CStr(Path)
+        End If
+        Return True
       End If
-      Dim externalId As String = String.Empty
-      If context.Reference(Me, externalId) Then
-        Dim runtimeId As Guid
-        If Not Guid.TryParse(externalId, runtimeId) Then Return False
-        ' Returns False when the material already links to this instance, leaving it untouched.
-        If material.RenderMaterialInstanceId = runtimeId Then Return False
-        context.Target.RenderMaterials.Find(runtimeId)?.SimulateMaterial(material, RenderTexture.TextureGeneration.Disallow)
-        material.RenderMaterialInstanceId = runtimeId
-        material.Name = If(Path.IsDefaultOrEmpty, "Material", CStr(Path))
-      Else
-        Attribs.RenderMaterial.SimulateMaterial(material, RenderTexture.TextureGeneration.Disallow)
-        material.RenderMaterialInstanceId = Guid.Empty
-        If Path.IsDefaultOrEmpty Then
-          Dim color As Drawing.Color = material.DiffuseColor
-          If material.Transparency = 0 Then
-            material.Name = $"{color.R},{color.G},{color.B}"
-          Else
-            ' Opacity goes into the name as 0 to 255, rounded to even. Diffuse 255,0,0 with
-            ' transparency 0.5 gives "255,0,0 (128)".
-            material.Name = $"{color.R},{color.G},{color.B} ({CInt((1 - material.Transparency) * 255)})"
-          End If
+
+      Dim reference As String = String.Empty
+
+      ' When the context already resolved this content, the document material links to that render
+      ' material by id.
+      If context.Reference(Me, reference) Then
+
+        Dim target As Guid
+        ' A reference that is not a Guid fails the push.
+        If Not Guid.TryParse(reference, target) Then
+          Return False : End If
+
+        context.Target _
+             .RenderMaterials.Find(target) _
+             .SimulateMaterial(material, RenderTexture.TextureGeneration.Disallow)
+
+        material.RenderMaterialInstanceId = target
+        If String.IsNullOrEmpty(CStr(Path)) Then
+          material.Name = "Material"
         Else
           material.Name = CStr(Path)
         End If
+
+        Return True
+
+      End If
+
+      Attribs.RenderMaterial.SimulateMaterial(material, RenderTexture.TextureGeneration.Disallow)
+      ' With no resolved reference, the material is simulated as a plain, unlinked material.
+      material.RenderMaterialInstanceId = Guid.Empty
+      If String.IsNullOrEmpty(CStr(Path)) Then
+        Dim rgb As Drawing.Color = material.DiffuseColor
+        If material.Transparency <> 0 Then
+          ' The name encodes RGB plus alpha in 0–255. For example, diffuse 255,0,0 with
+          ' transparency 0.25 gives "255,0,0 ❨191❩".
+          material.Name = $"{rgb.R},{rgb.G},{rgb.B} ❨{CInt((1 - material.Transparency) * 255)}❩"
+        Else
+          material.Name = $"{rgb.R},{rgb.G},{rgb.B}"
+        End If
+      Else
+        material.Name = CStr(Path)
       End If
       Return True
+
     End Function
+
     Friend Overrides ReadOnly Property ContentEnabler As Grasshopper.Rhinoceros.ModelContentEnabler
       Get
-        Return SharedContentEnabler
+        Return ModelRenderMaterial.SharedContentEnabler
       End Get
     End Property
-    Public NotInheritable Class Attributes : Inherits ModelRenderContent.Attributes : Implements IEquatable(Of Attributes), IEquivatable(Of Attributes)
-      Public Sub New()
-        MyBase.New()
-      End Sub
-      Friend Sub New(renderMaterial As RenderMaterial)
-        MyBase.New(renderMaterial)
-      End Sub
-      Public Property RenderMaterial As RenderMaterial
-        Get
-          Return CType(RenderContent, RenderMaterial)
-        End Get
-        Set(value As RenderMaterial)
-          RenderContent = value
-        End Set
-      End Property
-      Private Function IEquatable_Equals(other As Attributes) As Boolean Implements IEquatable(Of Attributes).Equals
-        Return Equivalents(other, EquivalenceComparisons.DefaultEquivalence)
-      End Function
-      Protected Overrides Function Equals(other As Object, comparer As IEqualityComparer) As Boolean
-        Return Equivalents(TryCast(other, Attributes), EquivalenceComparisons.AsEquivalenceComparer(comparer))
-      End Function
-      Friend Overloads Function Equivalents(other As Attributes, comparer As IEquivalenceComparer) As Boolean
-        Return MyBase.Equivalents(other, comparer)
-      End Function
-      Private Overloads Function Equivatable_Equivalents(other As Attributes, comparer As IEquivalenceComparer) As Boolean Implements IEquivatable(Of Attributes).Equivalents
-        Return Equivalents(other, comparer)
-      End Function
 
-      Public Overrides Function ToModelData() As ModelData
-        Return New ModelRenderMaterial(CType(Clone(), Attributes))
-      End Function
-      Public Overrides Function ToString() As String
-        If Id = [Default].Id Then Return CStr([Default].Path)
-        Return MyBase.ToString
-      End Function
 
-      Public Shared Widening Operator CType(path As String) As Attributes
-        ' Nothing maps to Nothing, while an empty string still produces attributes.
-        Return If(path Is Nothing, Nothing, New Attributes() With {.Path = CType(path, ModelContentName)})
-      End Operator
-      Private Shared Function ToColor4f(rgba As ColorRGBA) As Color4f
-        Return New Color4f(CType(rgba.R, Single), CType(rgba.G, Single), CType(rgba.B, Single), CType(rgba.A, Single))
-      End Function
-      Friend Shared Function From(color As ColorRGBA, Optional name As String = Nothing) As ModelRenderMaterial.Attributes
-        Dim diffuse As Color4f = ToColor4f(color)
-        Dim hsl As ColorHSL = ColorHSL.CreateFromRGBA(color)
-        ' Emission is a dimmed tint of the colour, with half the saturation and a quarter of the
-        ' lightness.
-        Dim emission As Color4f = ToColor4f(ColorRGBA.CreateFromHSL(New ColorHSL(hsl.H, hsl.S * 0.5, hsl.L * 0.25)))
-        ' Alpha 1 gives transparency 0, and alpha 0.25 gives 0.75.
-        Dim transparency As Double = 1 - diffuse.A
-        Dim renderMaterial As RenderMaterial = CType(RenderContentType.NewContentFromTypeId(ContentUuids.BasicMaterialType), RenderMaterial)
-        renderMaterial.Fields.Set("diffuse", diffuse)
-        renderMaterial.Fields.Set("shine", 0.5)
-        renderMaterial.Fields.Set("specular", Color4f.Black)
-        renderMaterial.Fields.Set("transparency", transparency)
-        renderMaterial.Fields.Set("transparency-color", diffuse)
-        renderMaterial.Fields.Set("emission", emission)
-        renderMaterial.Fields.Set("reflectivity", 0.5)
-        renderMaterial.Fields.Set("reflectivity-color", diffuse)
-        ' IOR stays 1.0 below half transparency, then rises as transparency + 0.52. Transparency
-        ' 0.5 gives 1.02, and 1.0 gives 1.52.
-        renderMaterial.Fields.Set("ior", If((transparency < 0.5), 1.0, transparency + 0.52))
-        renderMaterial.Fields.Set("polish-amount", 1.0)
-        renderMaterial.Fields.Set("clarity-amount", 1.0)
-        renderMaterial.Fields.Set("fresnel-enabled", True)
-        ' This hidden marker makes TypeName report "Display Material" and stops SubPushContent
-        ' from pushing it.
-        renderMaterial.Fields.Add(".gh-display-material", True).IsHiddenInAutoUI = True
-        Return New Attributes(renderMaterial) With {._Path = name}
-      End Function
-      Friend Shared Function From(material As Material, Optional document As RhinoDoc = Nothing) As Attributes
-        If material Is Nothing Then Return Nothing
-        ' The material's own document takes precedence over the argument. Only system components
-        ' may lack one.
-        document = If(material.Document, document)
-        If Not material.IsSystemComponent AndAlso document Is Nothing Then Throw New InvalidCastException("Input material has no Document")
-        Dim attributes As Attributes
-        ' Not linked to an instance, so the material's own render content is wrapped and marked as
-        ' a display material.
-        If material.RenderMaterialInstanceId = Guid.Empty Then
-          attributes = From(material.RenderMaterial, document)
-          attributes.RenderMaterial.Fields.Add(".gh-display-material", True).IsHiddenInAutoUI = True
-        ElseIf material.RenderMaterialInstanceId = material.Id Then
-          attributes = From(material.RenderMaterial, document)
-        Else
-          ' Linked to another instance: the attributes come from the model manifest lookup, cloned
-          ' so the result has its own copy.
-          attributes = CType(CType(material.RenderMaterial, ModelRenderMaterial).Attribs.Clone(), Attributes)
-        End If
-        attributes._Path = ModelContentName.From(material)
-        Return attributes
-      End Function
-      Friend Shared Function [From](renderMaterial As RenderMaterial, Optional document As RhinoDoc = Nothing) As Attributes
-        If renderMaterial Is Nothing Then Return Nothing
-        ' Returns a copy of the default's attributes.
-        If renderMaterial.Id = [Default].Id Then Return [Default].ToAttributes
-        Dim name As String = Nothing
-        Dim notes As String = Nothing
-        Dim tags As String = Nothing
-        renderMaterial = ModelRenderContent.DuplicateContent(renderMaterial, name, notes, tags)
-        Return New Attributes() With {._Path = name, .Notes = notes, .Tags = tags, .RenderMaterial = renderMaterial}
-      End Function
-    End Class
-    Friend NotInheritable Class ModelContentEnabler : Inherits ModelRenderContent.ModelContentEnabler(Of ModelRenderMaterial, RenderMaterial)
+#End Region
+
+
+#Region "enabler"
+
+
+    Friend Shared ReadOnly SharedContentEnabler As ModelContentEnabler = Grasshopper.Rhinoceros.ModelContentEnabler.Add(Of ModelContentEnabler)(GetType(Rhino.Render.RenderMaterial), New ModelContentEnabler)
+
+
+    Friend NotInheritable Class ModelContentEnabler
+      Inherits ModelRenderContent.ModelContentEnabler(Of ModelRenderMaterial, Rhino.Render.RenderMaterial)
+
+      ''' <inheritdoc/>
       Public Overrides ReadOnly Property ContentType As ContentType
         Get
           Return Grasshopper.Rhinoceros.ContentType.RenderMaterials
         End Get
       End Property
-      Protected Overrides Function SubPushContent(modelContent As ModelRenderMaterial, context As PushContentContext, ByRef externalId As String) As Boolean
-        ' The empty id, the default id and the default name are all treated as the default
-        ' material. They report their own id as success without touching the document.
-        If modelContent.Id = Guid.Empty OrElse modelContent.Id = [Default].Id OrElse modelContent.Path = [Default].Path Then
-          externalId = $"{{{modelContent.Id}}}"
+
+      ''' <inheritdoc/>
+      Protected Overloads Overrides Function SubPushContent(modelContent As ModelRenderMaterial, context As PushContentContext, ByRef externalId As String) As Boolean
+
+        ' The default material is never written to the table; its own Id is reported as found.
+        If modelContent.Id = [Default].Id Then
+          externalId = modelContent.Id.ToString
           Return True
         End If
-        ' Display materials are never pushed into the document.
-        If modelContent.IsDisplayMaterial Then
-          externalId = $"{{{Guid.Empty}}}"
+        ' Display materials are never pushed.
+        If modelContent.IsDisplayMaterial = True Then
+          externalId = Guid.Empty.ToString
           Return False
         End If
 
-        Dim modify As Boolean = context.Permisions.HasFlag(PushContentPermissions.Modify)
-        ' Locating by runtime id applies only when the batch entry for this content type is
-        ' default.
-        Dim locate As Boolean = context.Permisions.HasFlag(PushContentPermissions.Locate) AndAlso context.Batch(Me.ContentType).IsDefault
-        Dim path As ModelContentName = context.Path(modelContent)
-        Dim runtimeId As Guid? = If(Not locate, Nothing, modelContent.RuntimeId(context.Target))
+        Dim canModify As Boolean = context.Permisions.HasFlag(PushContentPermissions.Modify)
+        Dim batch As ModelContentName = context.Path(modelContent)
+        Dim runtimeId As Guid? = modelContent.RuntimeId(context.Target)
 
-        Dim renderMaterial As RenderMaterial = Nothing
+        ' Try find the material on the target.
+
+        Dim renderMaterial As Rhino.Render.RenderMaterial = Nothing
+
         If context.Permisions.HasFlag(PushContentPermissions.Find) Then
-          If runtimeId.HasValue Then
-            ' An empty runtime id means the content is known to be absent, so the name lookup is
-            ' skipped.
+
+          ' With modify rights and a known runtime id, lookup is by id. An empty id fails
+          ' outright.
+          If canModify AndAlso runtimeId.HasValue Then
             If runtimeId.Value = Guid.Empty Then Return False
             renderMaterial = context.Target.RenderMaterials.Find(runtimeId.Value)
+          Else
+            ' Otherwise lookup is by batch name, so an empty name cannot be found.
+            If batch.IsDefaultOrEmpty Then Return False
+            renderMaterial = context.Target.RenderMaterials.FirstOrDefault(Function(x) x.Name = batch)
           End If
-          If renderMaterial Is Nothing Then
-            ' Unnamed content can only be found by id.
-            If path.IsDefaultOrEmpty Then Return False
-            renderMaterial = ModelRenderContent.FindByName(context.Target.RenderMaterials, CStr(path))
-          End If
+
         Else
-          path = If(path.IsDefaultOrEmpty, CType("Material", ModelContentName), path)
+
+          ' Without Find permission, a new unique name is always generated, even if the base name
+          ' is free. For example, with "Material (1)" and "Material (2)" taken, the result is
+          ' "Material (3)".
+          batch = If(batch.IsDefaultOrEmpty, CType("Material", ModelContentName), batch)
           Dim index As Integer = 0
-          ' Existing names are matched with ModelContentName.Comparer, and unnamed contents count
-          ' as empty.
-          Dim names As New HashSet(Of String)(context.Target.RenderMaterials.Select(Function(x) If(x.Name, String.Empty)), ModelContentName.Comparer)
+          Dim names As New HashSet(Of String)((From x In context.Target.RenderMaterials Select If(x.Name, String.Empty)), ModelContentName.Comparer)
           Dim candidate As String
-          ' Always appends a counter, even if the bare name is free. "Material" becomes "Material
-          ' (1)", or "Material (2)" when "(1)" is taken.
           Do
             index += 1
-            candidate = $"{path} ({index})"
+            candidate = $"{batch} ({index})"
           Loop While names.Contains(candidate)
-          path = CType(candidate, ModelContentName)
+          batch = candidate
         End If
-        If renderMaterial Is Nothing AndAlso context.Permisions.HasFlag(PushContentPermissions.Add) Then
-          renderMaterial = modelContent.ToRenderMaterial(Nothing)
-          ' Keeps the located runtime id, so later pushes find this same content by id.
+
+        ' Try add the material to the target.
+
+        If renderMaterial Is Nothing AndAlso
+          context.Permisions.HasFlag(PushContentPermissions.Add) Then
+
+          ' renderMaterial is Nothing here, so this always creates a fresh copy.
+          renderMaterial = modelContent.ToRenderMaterial(renderMaterial)
+          ' The runtime id is kept so a later push can find this entry by id.
           If runtimeId.HasValue Then renderMaterial.Id = runtimeId.Value
-          renderMaterial.Name = CStr(path)
-          ' Tracking happens before Add, so the content is already tracked when it enters the
-          ' table.
-          SubTrackContent(renderMaterial, context.TrackingId)
-          If Not context.Target.RenderMaterials.Add(renderMaterial) Then Return context.Error("Failed to add")
-          ' Freshly added content already matches, so the modify step is skipped.
-          modify = False
+          renderMaterial.Name = CStr(batch)
+
+          ' Track content removal.
+          TrackContent(renderMaterial, context.TrackingId)
+          If Not context.Target.RenderMaterials.Add(renderMaterial) Then Return False
+          ' A material that was just added already matches, so it is not modified again.
+          canModify = False
+
         End If
+
         If renderMaterial IsNot Nothing Then
-          If modify Then
+
+          ' Modify the table content.
+
+          If canModify Then
+
+            ' Reference materials are never modified. They count as found only in a non-primary
+            ' context.
             If renderMaterial.IsReference Then
-              ' Reference content is never modified. Only a primary push reports this as an error;
-              ' otherwise the content is kept as is.
-              If context.Primary Then Return context.Error("Reference content is read-only")
-            ElseIf Not If(IsContentTracked(renderMaterial, context.TrackingId), EquivalenceComparisons.DefaultEquivalence, EquivalenceComparisons.AlikeEquivalence).Equivalents(modelContent.Attribs, CType(renderMaterial, ModelRenderMaterial).Attribs) Then
-              If Not ReplaceContent(renderMaterial, modelContent.Attribs.RenderMaterial, modelContent, CStr(path)) Then Return context.Error("Failed to modify")
+              If Not context.Primary Then
+                externalId = renderMaterial.Id.ToString
+                Return True
+              End If
+              Return False
             End If
+
+            ' Content tracked under this id is compared strictly and replaced wholesale. Other
+            ' content is compared loosely and updated in place.
+            Dim ignoreRevision As Boolean = IsContentTracked(renderMaterial, context.TrackingId)
+            Dim eq = If(ignoreRevision, EquivalenceComparisons.DefaultEquivalence, EquivalenceComparisons.AlikeEquivalence)
+            If Not eq.Equivalents(modelContent.Attribs,
+                                 CType(renderMaterial, ModelRenderMaterial).Attribs) Then
+
+              ' All edits are bracketed in one program-initiated change.
+              renderMaterial.BeginChange(Rhino.Render.RenderContent.ChangeContexts.Program)
+              If ignoreRevision Then
+                renderMaterial.Replace(modelContent.AsRenderMaterial)
+                renderMaterial.Notes = If(modelContent.Notes, String.Empty)
+                ' Default tags are written as empty, so stale tags are cleared.
+                renderMaterial.Tags = CStr(If(modelContent.Tags.IsDefault, ModelTags.Empty, modelContent.Tags))
+              Else
+                renderMaterial = modelContent.ToRenderMaterial(renderMaterial)
+              End If
+              ' The batch name is reapplied because both branches above set the name from Path.
+              renderMaterial.Name = CStr(batch)
+              renderMaterial.EndChange()
+
+            End If
+
           End If
+
         End If
-        ' Yields "{}" and False when nothing was found or added.
-        externalId = $"{{{renderMaterial?.Id}}}"
+
+        ' If nothing was found or added, no id is reported and the push fails.
+        externalId = If(renderMaterial Is Nothing, Nothing, renderMaterial.Id.ToString)
         Return renderMaterial IsNot Nothing
+
+
       End Function
+
     End Class
+
+#End Region
+
   End Class
+
 End Namespace
