@@ -1,33 +1,65 @@
+Imports System.Drawing
+Imports System.Windows.Forms
+Imports Grasshopper.GUI.Canvas
+Imports Grasshopper.GUI
 Imports Grasshopper.Kernel
+Imports Grasshopper.Kernel.Data
+Imports Grasshopper.Kernel.Parameters
+Imports Grasshopper.Kernel.Special
+Imports Grasshopper.Kernel.Types
+Imports Rhino
+Imports Rhino.Display
+Imports Rhino.Geometry
+Imports System.Runtime.InteropServices
+Imports Grasshopper.Rhinoceros.Model
 
 Namespace Grasshopper.Rhinoceros.Drafting.Params
-  ''' <summary>
-  ''' Represents a Grasshopper parameter that manages a collection of <see cref="ModelLineWidth"/> values.
-  ''' </summary>
+  Public NotInheritable Class Param_ClippingDrawingSettings
+    Inherits Global.Grasshopper.Rhinoceros.Params.ModelDataParam(Of ClippingDrawingSettings)
+
+    Protected Overrides ReadOnly Property Icon As System.Drawing.Bitmap
+      Get
+        Return My.Resources.Res_ObjectIcons.Param_ClippingPlane_24x24
+      End Get
+    End Property
+
+    Public Overrides ReadOnly Property ComponentGuid As Guid
+      Get
+        Return New Guid("{B9E7C974-D8A0-433A-BD8E-3C02119B36D6}")
+      End Get
+    End Property
+
+    Public Overrides ReadOnly Property Exposure As Grasshopper.Kernel.GH_Exposure
+      Get
+        Return GH_Exposure.hidden
+      End Get
+    End Property
+
+    Public Sub New()
+      MyBase.New(New GH_InstanceDescription("Clipping Drawing Settings", "Drawing Settings", "Contains a collection of clipping drawing settings", "Params", "Rhino"))
+    End Sub
+
+    Protected Overrides Function PreferredCast(ByVal data As Object) As ClippingDrawingSettings
+      ' Only ClippingDrawingSettings.Attributes values pass the TryCast; any other input reaches
+      ' the conversion as Nothing.
+      Return CType(TryCast(data, ClippingDrawingSettings.Attributes), ClippingDrawingSettings)
+    End Function
+
+  End Class
+
   Public NotInheritable Class Param_ModelLineWidth
     Inherits GH_PersistentParam(Of ModelLineWidth)
 
     ''' <summary>
-    ''' This GUID identifies the parameter in saved definitions, so changing it stops existing files
-    ''' from restoring it.
+    ''' Shown in this order when Values is Nothing, because the list box is not sorted.
     ''' </summary>
-    Public Overrides ReadOnly Property ComponentGuid As Guid
-      Get
-        Return New Guid("fc8387c3-cc00-4d2d-b3f8-4f2bfa894d6d")
-      End Get
-    End Property
-
-#Region "Exposure"
-
-    Public Overrides ReadOnly Property Exposure As GH_Exposure
-      Get
-        Return GH_Exposure.secondary Or GH_Exposure.dropdown
-      End Get
-    End Property
-
-#End Region
-
-#Region "Icons"
+    Private Shared ReadOnly DefaultLineWidths As ModelLineWidth() = New ModelLineWidth() _
+    {
+      New ModelLineWidth(0.0), New ModelLineWidth(0.0001), New ModelLineWidth(0.13), New ModelLineWidth(0.18), New ModelLineWidth(0.25),
+      New ModelLineWidth(0.3), New ModelLineWidth(0.35), New ModelLineWidth(0.5), New ModelLineWidth(0.6), New ModelLineWidth(0.7),
+      New ModelLineWidth(0.8), New ModelLineWidth(0.9), New ModelLineWidth(1.0), New ModelLineWidth(1.2), New ModelLineWidth(1.4),
+      New ModelLineWidth(2.0), New ModelLineWidth(-1.0)
+    }
 
     Protected Overrides ReadOnly Property Icon As System.Drawing.Bitmap
       Get
@@ -35,204 +67,157 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
       End Get
     End Property
 
-#End Region
+    Public Overrides ReadOnly Property ComponentGuid As Guid
+      Get
+        Return New Guid("{FC8387C3-CC00-4D2D-B3F8-4F2BFA894D6D}")
+      End Get
+    End Property
 
-#Region "Constructors"
+    Public Overrides ReadOnly Property Exposure As Grasshopper.Kernel.GH_Exposure
+      Get
+        Return GH_Exposure.secondary Or GH_Exposure.dropdown
+      End Get
+    End Property
 
     Public Sub New()
       MyBase.New(New GH_InstanceDescription("Model Print Width", "Print Width", "Contains a collection of model print widths", "Params", "Rhino"))
     End Sub
 
-#End Region
-
-#Region "Casting"
-
-    ''' <summary>
-    ''' Only GH_Number converts, taking its value as the width; every other input yields Nothing.
-    ''' </summary>
     Protected Overrides Function PreferredCast(ByVal data As Object) As ModelLineWidth
-      Dim cast As ModelLineWidth
-      Dim ghNumber As Types.GH_Number = TryCast(data, Types.GH_Number)
-      If ghNumber IsNot Nothing Then
-        cast = New ModelLineWidth(ghNumber.Value)
-      Else
-
-        ' Can't cast from this data type.
-        cast = Nothing
-      End If
-      Return cast
+      Return ModelLineWidth.Cast(data)
     End Function
-
-#End Region
-
-#Region "Instantiate"
 
     Protected Overrides Function InstantiateT() As ModelLineWidth
-      Return New ModelLineWidth()
+      Return Nothing
     End Function
 
-#End Region
-
-#Region "Input"
-
     Protected Overrides Function Prompt_Singular(ByRef value As ModelLineWidth) As GH_GetterResult
+
       If Instances.ActiveRhinoDoc Is Nothing Then
         Return GH_GetterResult.cancel
       End If
 
-      Dim go As Rhino.Input.Custom.GetNumber
-      ' The prompt repeats until it gets an option or a non-negative number. An option index
-      ' matching none of the three also falls through to another pass.
-      Do
-        go = New Rhino.Input.Custom.GetNumber()
-        go.SetCommandPrompt(String.Format("{0}", TypeName))
-        Dim index_default As Integer = CInt(go.AddOption("Default"))
-        Dim index_hairline As Integer = CInt(go.AddOption("Hairline"))
-        Dim index_noprint As Integer = CInt(go.AddOption("NoPrint"))
-        Select Case go.Get()
+      ' Re-prompt after an unmatched option or a negative number. Any other result, such as a
+      ' cancel, leaves the loop and returns cancel.
+      While True
+        ' A fresh getter on each pass, so the option indices compared below belong to this pass.
+        Dim gn As New Rhino.Input.Custom.GetNumber
+        gn.SetCommandPrompt(String.Format("{0}", TypeName))
+        Dim default_index As Integer = gn.AddOption("Default")
+        Dim hairline_index As Integer = gn.AddOption("Hairline")
+        Dim noprint_index As Integer = gn.AddOption("NoPrint")
+        Select Case gn.Get()
           Case Rhino.Input.GetResult.Option
-            Dim optionIndex As Integer = go.OptionIndex()
-            If optionIndex = index_default Then
-              ' These option values match the first, second and last entries of the preset list in
-              ' RefreshList.
-              value.Value = 0.0
-              Return GH_GetterResult.success
-            ElseIf optionIndex = index_hairline Then
-              value.Value = 0.0001
-              Return GH_GetterResult.success
-            ElseIf optionIndex = index_noprint Then
-              ' NoPrint is the only way to get a negative width from this prompt, because typed
-              ' negatives are rejected below.
-              value.Value = -1
+            Dim index As Integer = gn.OptionIndex()
+
+            If (index = default_index) Then
+              value = ModelLineWidth.Default
               Return GH_GetterResult.success
             End If
-
+            If (index = hairline_index) Then
+              value = ModelLineWidth.Hairline
+              Return GH_GetterResult.success
+            End If
+            If (index = noprint_index) Then
+              value = ModelLineWidth.NoPrint
+              Return GH_GetterResult.success
+            End If
+            Continue While
           Case Rhino.Input.GetResult.Number
-
-            If go.Number() < 0 Then
-
-              ' Print width cannot be negative
-              Rhino.RhinoApp.WriteLine(String.Format("{0} '{1}' is not valid on active Rhino document.", TypeName, go.Number()))
-            Else
-              Exit Do
+            ' Only negative numbers are rejected; zero is accepted as an explicit width.
+            If (gn.Number() < 0) Then
+              RhinoApp.WriteLine(String.Format("{0} '{1}' is not valid on active Rhino document.", TypeName, gn.Number()))
+              Continue While
             End If
-
+            value = New ModelLineWidth(gn.Number()) : Return GH_GetterResult.success
           Case Else
-            Return GH_GetterResult.cancel
+            Exit Select
         End Select
-      Loop
-
-      ' The loop only exits here after the last prompt returned a non-negative number, so go still
-      ' holds it.
-      value.Value = go.Number()
-      Return GH_GetterResult.success
+        Exit While
+      End While
+      Return GH_GetterResult.cancel
     End Function
 
     ''' <summary>
-    ''' Plural values are chosen from the menu list, not the command line.
+    ''' Several values are set through the list box menu instead of a prompt.
     ''' </summary>
     Protected Overrides Function Prompt_Plural(ByRef values As List(Of ModelLineWidth)) As GH_GetterResult
       Return GH_GetterResult.cancel
     End Function
 
-#End Region
-
-#Region "Menu"
-
     ''' <summary>
-    ''' The list appears only on an unwired parameter with an active document, because selecting
-    ''' from it replaces all persistent data.
+    ''' When left as Nothing, the menu lists DefaultLineWidths instead.
     ''' </summary>
-    Protected Overrides Function Menu_CustomMultiValueItem() As Windows.Forms.ToolStripMenuItem
+    Public Values As IEnumerable(Of ModelLineWidth)
 
-      ' Show item only when the parameter is empty and we have an active Rhino document
-      If SourceCount <> 0 Then
-        Return Nothing
+    Protected Overrides Function Menu_CustomMultiValueItem() As ToolStripMenuItem
+      ' The list is offered only when nothing feeds this parameter and a Rhino document is open.
+      ' Otherwise no menu item is added.
+      If (Me.SourceCount = 0 AndAlso Instances.ActiveRhinoDoc IsNot Nothing) Then
+        Dim menuItem As New ToolStripMenuItem(String.Format("Set {0}", "Print Widths"))
+        ' Sizes follow UI scaling, for example 150 at a scale of 1.5 gives 225 pixels.
+        Dim listBox As New ListBox() With {
+          .BorderStyle = BorderStyle.FixedSingle,
+          .Width = CType(150 * GH_GraphicsUtil.UiScale, Integer),
+          .Height = CType(150 * GH_GraphicsUtil.UiScale, Integer),
+          .SelectionMode = SelectionMode.MultiExtended,
+          .Sorted = False
+        }
+        AddHandler listBox.SelectedIndexChanged, AddressOf ListBox_SelectedIndexChanged
+        GH_DocumentObject.Menu_AppendCustomItem(menuItem.DropDown, listBox, Nothing, True, CType(150 * GH_GraphicsUtil.UiScale, Integer), True)
+        RefreshList(listBox)
+        Return menuItem
       End If
-      If Instances.ActiveRhinoDoc Is Nothing Then
-        Return Nothing
-      End If
-
-      ' Parent toolstrip menu item
-      Dim menuItem As New Windows.Forms.ToolStripMenuItem(String.Format("Set {0}", "Print Widths"))
-
-      ' Sub menu contents
-      Dim listBox As New Windows.Forms.ListBox()
-      listBox.BorderStyle = Windows.Forms.BorderStyle.FixedSingle
-      listBox.Width = CInt(GUI.GH_GraphicsUtil.UiScale * 150)
-      listBox.Height = CInt(GUI.GH_GraphicsUtil.UiScale * 150)
-      listBox.SelectionMode = Windows.Forms.SelectionMode.MultiExtended
-      listBox.Sorted = False
-
-      ' Add sub menu
-      AddHandler listBox.SelectedIndexChanged, AddressOf ListBox_SelectedIndexChanged
-      GH_DocumentObject.Menu_AppendCustomItem(menuItem.DropDown, listBox, Nothing, True, CInt(GUI.GH_GraphicsUtil.UiScale * 150), True)
-      RefreshList(listBox)
-
-      Return menuItem
-
+      Return Nothing
     End Function
 
-    Private Sub RefreshList(ByVal listBox As Windows.Forms.ListBox)
-      ' The handler is detached while refilling, because Clear and the programmatic selection
-      ' would otherwise rewrite PersistentData with a partial selection.
+    Private Sub RefreshList(ByVal listBox As ListBox)
+
+      ' Detach the handler while refilling, so that clearing and preselecting items do not rewrite
+      ' the persistent data or expire the solution partway through the rebuild.
       RemoveHandler listBox.SelectedIndexChanged, AddressOf ListBox_SelectedIndexChanged
       listBox.BeginUpdate()
+
       listBox.Items.Clear()
-
-      listBox.Items.Add(New ModelLineWidth(0.0))
-      listBox.Items.Add(New ModelLineWidth(0.0001))
-      listBox.Items.Add(New ModelLineWidth(0.13))
-      listBox.Items.Add(New ModelLineWidth(0.18))
-      listBox.Items.Add(New ModelLineWidth(0.25))
-      listBox.Items.Add(New ModelLineWidth(0.3))
-      listBox.Items.Add(New ModelLineWidth(0.35))
-      listBox.Items.Add(New ModelLineWidth(0.5))
-      listBox.Items.Add(New ModelLineWidth(0.6))
-      listBox.Items.Add(New ModelLineWidth(0.7))
-      listBox.Items.Add(New ModelLineWidth(0.8))
-      listBox.Items.Add(New ModelLineWidth(0.9))
-      listBox.Items.Add(New ModelLineWidth(1.0))
-      listBox.Items.Add(New ModelLineWidth(1.2))
-      listBox.Items.Add(New ModelLineWidth(1.4))
-      listBox.Items.Add(New ModelLineWidth(2.0))
-      listBox.Items.Add(New ModelLineWidth(-1.0))
-
-      ' Stored widths are selected by matching them against the preset entries.
-      For Each item As ModelLineWidth In PersistentData.OfType(Of ModelLineWidth)
+      Dim list As IEnumerable(Of ModelLineWidth) = Values
+      If (list Is Nothing) Then list = DefaultLineWidths
+      For Each item As ModelLineWidth In list
+        listBox.Items.Add(item)
+      Next
+      ' Preselect the widths already stored, so the list shows the current values when it opens.
+      For Each item As ModelLineWidth In PersistentData.OfType(Of ModelLineWidth)()
         listBox.SelectedItems.Add(item)
       Next
-
       listBox.EndUpdate()
       AddHandler listBox.SelectedIndexChanged, AddressOf ListBox_SelectedIndexChanged
     End Sub
 
-    Private Sub ListBox_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs)
-      Dim listBox = TryCast(sender, Windows.Forms.ListBox)
-      If listBox IsNot Nothing Then
-        ' The undo record is taken before Clear so that undo restores the previous widths.
-        RecordPersistentDataEvent(String.Format("Set: {0}", NickName))
-        PersistentData.Clear()
-        PersistentData.AppendRange(listBox.SelectedItems.OfType(Of ModelLineWidth))
-        OnObjectChanged(GH_ObjectEventType.PersistentData)
-        ExpireSolution(True)
+    Private Sub ListBox_SelectedIndexChanged(sender As Object, e As EventArgs)
+      Dim listBox As ListBox = TryCast(sender, ListBox)
+      If (listBox IsNot Nothing) Then
+        ' Record undo before clearing, so that an undo brings back the previous set of widths.
+        Me.RecordPersistentDataEvent(String.Format("Set: {0}", Me.NickName))
+        ' The selection replaces the stored values rather than merging with them, so an empty
+        ' selection leaves no persistent data.
+        Me.PersistentData.Clear()
+        Me.PersistentData.AppendRange(listBox.SelectedItems.OfType(Of ModelLineWidth))
+        Me.OnObjectChanged(GH_ObjectEventType.PersistentData)
+        Me.ExpireSolution(True)
       End If
     End Sub
 
     ''' <summary>
-    ''' These empty overrides remove the base prompt and collection items, leaving the list and
-    ''' Prompt_Singular as the ways to set values.
+    ''' Left empty so that no default prompt entry is added to the menu.
     ''' </summary>
-    Protected Overrides Sub Menu_AppendPromptOne(ByVal menu As Windows.Forms.ToolStripDropDown)
+    Protected Overrides Sub Menu_AppendPromptOne(ByVal menu As ToolStripDropDown)
     End Sub
 
-    Protected Overrides Sub Menu_AppendPromptMore(ByVal menu As Windows.Forms.ToolStripDropDown)
+    Protected Overrides Sub Menu_AppendPromptMore(ByVal menu As ToolStripDropDown)
     End Sub
 
-    Protected Overrides Sub Menu_AppendManageCollection(ByVal menu As Windows.Forms.ToolStripDropDown)
+    Protected Overrides Sub Menu_AppendManageCollection(ByVal menu As ToolStripDropDown)
     End Sub
-
-#End Region
 
   End Class
+
 End Namespace
