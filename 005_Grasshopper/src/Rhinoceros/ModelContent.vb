@@ -1,711 +1,755 @@
-Imports System.IO
-Imports System.Reflection
-Imports System.Runtime.InteropServices
-
+Imports System.Collections.Concurrent
+Imports System.Diagnostics
+Imports System.Drawing
 Imports Grasshopper.Kernel
 Imports Grasshopper.Kernel.Types
-Imports Grasshopper.Kernel.Geometry
-Imports Grasshopper.Kernel.Data
-Imports Grasshopper.Kernel.Attributes
-Imports Grasshopper.Kernel.Parameters
-Imports Grasshopper.Rhinoceros.Render
-Imports Grasshopper.Rhinoceros.Display
-Imports Grasshopper.Rhinoceros.Model
-Imports Grasshopper.Kernel.Equivalence
-
 Imports Rhino
-Imports Rhino.Render
-Imports Rhino.Render.CustomRenderMeshes
-
-Imports Rhino.Display
-Imports Rhino.DocObjects
-Imports Grasshopper.Rhinoceros.Annotations
 Imports Rhino.Collections
-Imports Grasshopper.Rhinoceros.Model.ModelInstanceDefinition
-
 
 Namespace Grasshopper.Rhinoceros
+  <TypeName("Model Content")>
+  <TypeDescription("A Rhino model element")>
+  <DebuggerDisplay("{DebuggerDisplay, nq}")>
+  Partial Public MustInherit Class ModelContent : Inherits ModelData
+    Implements Params.IGH_ModelContentData, IGH_ModelContent, IGH_ReferencedData, IGH_InternaliseAwareData, IGH_ItemDescription
 
+#Region "IGH_Goo"
+    <DebuggerBrowsable(DebuggerBrowsableState.Never)>
+    Private ReadOnly Property DebuggerDisplay As String
+      Get
+        ' Attributes of Nothing is treated as a disposed item.
+        If Attribs Is Nothing Then Return "⚠ Disposed"
 
-  ''' <include file='doc/Grasshopper.xml' path='doc/members/member[@name="T:Grasshopper.Rhinoceros.ModelContent"]/*' />
-  <DebuggerDisplay("{DisplayName}")>
-  <TypeName("Model Content"), TypeDescription("A Rhino model element")>
-  Public MustInherit Class ModelContent : Inherits ModelData
-    Implements Grasshopper.Kernel.Types.IGH_ReferencedData
-    Implements Grasshopper.Kernel.Types.IGH_InternaliseAwareData
-    Implements Params.IGH_ModelContentData
-    Implements IGH_ModelContent
+        Return String.Format("{0}{1}{{{2}Path = {3} Type = {4}}}",
+                             If(Attribs.RuntimeId.HasValue, "📌 ", String.Empty),
+                             If(Attribs.Deleted, "❎ ", String.Empty),
+                             If(Attribs.Id.HasValue, String.Format("Id = {{{0}…}} ", Attribs.Id.Value.ToString.Substring(0, 8).ToUpperInvariant), String.Empty),
+                             If(Attribs.Path.IsDefaultOrEmpty, "(unnamed)", String.Format("""{0}""", Path)),
+                             Me.GetType.Name)
+      End Get
+    End Property
 
-#Region "Geometry Data Pattern"
-
-    ''' <inheritdoc/>
-    Public Shadows Function ToAttributes() As Attributes
-      ' Callers get a clone rather than the held instance, which may be shared with other content
-      ' after a reference pull.
-      Return DirectCast(attribs.Clone, Attributes)
+    Public Function ToAttributes() As Attributes Implements IGH_ModelContent.ToAttributes
+      ' This returns a clone, so the caller's changes never reach this item.
+      Return CType(Attribs.Clone, Attributes)
     End Function
 
-    ''' <inheritdoc/>
-    Protected Shadows Property Attribs As Attributes
+    Friend Function ToAttributes(ByVal keepId As Boolean, Optional ByVal frozen As Boolean = False) As Attributes Implements Params.IGH_ModelContentData.ToAttributes
+      Dim result As Attributes
+      If Not frozen Then 'return a mutable instance
+        result = ToAttributes()
+      Else
+        If IsReferencedData Then
+          result = ModelManifest.TryGetFrozen(Of ModelContent)(Me).ToAttributes()
+        Else 'not referenced data
+          Dim frozenData As Attributes = Nothing
+          frozenData = Me.Attribs.AsFrozen
+
+          ' Attributes.AsFrozen returns Me unless a subclass overrides it. A same-instance result
+          ' means no separate frozen copy exists.
+          result = If(ReferenceEquals(Me.Attribs, frozenData), ToAttributes(), frozenData)
+        End If
+      End If
+
+      Return result.WithRuntimeId(keepId)
+    End Function
+
+    Public Function AsFrozen(Optional ByVal deep As Boolean = True) As ModelContent
+      If IsReferencedData Then Return ModelManifest.TryGetFrozen(Of ModelContent)(Me)
+      ' A shallow request on non-referenced data never copies.
+      If Not deep Then Return Me
+
+      Dim frozenData As Attributes = Attribs.AsFrozen()
+      ' When freezing yields the same attributes this item is already frozen and is returned as
+      ' is. Otherwise a new item is built around the frozen copy.
+      Return If(ReferenceEquals(Attribs, frozenData), Me, CType(frozenData.ToModelData, ModelContent))
+    End Function
+
+    Protected Friend Shadows Property Attribs As Attributes
       Get
-        Return DirectCast(MyBase.attribs, Attributes)
+        Return CType(MyBase.Attribs, Attributes)
       End Get
-      Set(ByVal value As Attributes)
-        MyBase.attribs = value
+      Set(value As Attributes)
+        MyBase.Attribs = value
       End Set
     End Property
 
-    ''' <inheritdoc/>
+    ''' <summary>
+    ''' Text added to the tooltip and to the text of this item by derived content (for example what it casts to); none here.
+    ''' </summary>
+    Protected Overridable Function CastTooltip() As String
+      Return String.Empty
+    End Function
+    Protected Overridable Function CastRepresentation() As String
+      Return String.Empty
+    End Function
+
     Public Overrides Function TooltipString() As String
-      Dim _str = TypeName
-      If Not Path.IsDefaultOrEmpty Then _str &= String.Format(" : {0}", Path)
-      Return _str
-    End Function
-
-    ''' <inheritdoc/>
-    Public Overrides Function ToString() As String
-      Dim _str = TypeName
+      Dim result As String = TypeName
       If Not Path.IsDefaultOrEmpty Then
-        _str &= String.Format(" : {0}", Path)
-      ElseIf Not String.IsNullOrWhiteSpace(CStr(Name)) Then
-        _str &= String.Format(" : {0}", Name)
+        result &= String.Format(" : {0}", Path)
       End If
-      If Id.HasValue Then
-        If Id.Value <> Guid.Empty Then
-          ' Only the first eight hex digits are shown, the group before the first hyphen in "D"
-          ' format. An empty Guid is omitted.
-          _str &= String.Format(" : {{{0}…}}", Id.Value.ToString("D").Substring(0, 8))
-        End If
+
+      Return result & CastTooltip()
+    End Function
+    Public Overrides Function ToString() As String
+      Dim result As String = TypeName
+      If Not Path.IsDefaultOrEmpty Then
+        result &= String.Format(" : {0}", Path)
+      ElseIf Not Name.IsDefaultOrEmpty Then
+        result &= String.Format(" : {0}", Name)
       End If
-      Return _str
+
+      Dim currentId = Me.Id
+      ' An Id of Guid.Empty is not shown. For example, "1a2b3c4d-0000-…" is shown as " :
+      ' {1a2b3c4d…}".
+      If currentId.HasValue AndAlso Not (currentId.Value = Nothing) Then result &= String.Format(" : {{{0}…}}", currentId.Value.ToString("D").Substring(0, 8))
+
+      Return String.Format("{0}{1}",
+                           If(Attribs.Deleted, "❌ ", String.Empty),
+                           result & CastRepresentation())
     End Function
 
-    ''' <inheritdoc/>
     Public Overrides ReadOnly Property IsValid As Boolean
       Get
-        ' Content without a path is never valid, whatever the base class reports.
-        Return MyBase.IsValid AndAlso Not Attribs.Path.IsDefaultOrEmpty
+        Return MyBase.IsValid
       End Get
     End Property
-
-    ''' <inheritdoc/>
     Protected Overrides ReadOnly Property IsValidWhyNot As String
       Get
-        Dim why_not = MyBase.IsValidWhyNot
-        If String.IsNullOrWhiteSpace(why_not) Then
-          If Attribs.Path.IsDefaultOrEmpty Then
-            why_not = String.Format("'{0}' is not a valid {1} name.", Path, TypeName.ToLowerInvariant())
-          Else
-            why_not = Nothing
-          End If
+        Dim result As String = MyBase.IsValidWhyNot
+        If Not String.IsNullOrWhiteSpace(result) Then Return result
+
+
+        ' An unnamed item is invalid, even when the base type accepts it.
+        If Attribs.Path.IsDefaultOrEmpty Then
+          Return String.Format("'{0}' is not a valid {1} name.", Path, TypeName.ToLowerInvariant)
         End If
-        Return why_not
+
+        Return Nothing
       End Get
     End Property
+    Friend Function IsValidContentName(ByVal value As ModelContentName, ByVal parent As Boolean?) As Boolean
+      Return Attribs.IsValidContentName(value, parent)
+    End Function
+#End Region
 
-    ''' <summary>
-    ''' Gets or sets the ID of the document content this data refers to.
-    ''' </summary>
+#Region "Referenced data"
     Friend Property ReferenceID As Guid
-
-    ''' <inheritdoc/>
-    Protected ReadOnly Property IsReferencedData As Boolean Implements Types.IGH_ReferencedData.IsReferencedData
+    Protected ReadOnly Property IsReferencedData As Boolean Implements IGH_ReferencedData.IsReferencedData
       Get
-        ' This is True as soon as an ID is set, whether or not the referenced data has been
-        ' loaded.
-        Return Me.ReferenceID <> Guid.Empty
+        Return ReferenceID <> Nothing
+      End Get
+    End Property
+    Protected ReadOnly Property IsReferencedDataLoaded As Boolean Implements IGH_ReferencedData.IsReferencedDataLoaded
+      Get
+        ' UnloadReferencedData puts back DefaultAttributes, so the loaded state is read from
+        ' IsDefault rather than from a separate flag.
+        Return IsReferencedData AndAlso Not (IsDefault)
       End Get
     End Property
 
-    ''' <inheritdoc/>
-    Protected Property IsReferencedDataLoaded As Boolean Implements Types.IGH_ReferencedData.IsReferencedDataLoaded
-
-    ''' <inheritdoc/>
-    Protected Overridable Function LoadReferencedData() As Boolean Implements Types.IGH_ReferencedData.LoadReferencedData
+    Protected Overridable Function LoadReferencedData() As Boolean Implements IGH_ReferencedData.LoadReferencedData
       Return ContentEnabler.PullReference(Me, Instances.ActiveRhinoDoc)
     End Function
 
-    ''' <inheritdoc/>
-    Protected Overridable Sub UnloadReferencedData() Implements Types.IGH_ReferencedData.UnloadReferencedData
-      ' Only loaded references drop their data. Resetting to default attributes makes the next
-      ' LoadReferencedData pull fresh values from the document.
-      If Me.IsReferencedData And Me.IsReferencedDataLoaded Then
-        Me.Attribs = DirectCast(DefaultAttributes, Attributes)
-        Me.IsReferencedDataLoaded = False
+    Protected Overridable Sub UnloadReferencedData() Implements IGH_ReferencedData.UnloadReferencedData
+      If IsReferencedData Then
+        Attribs = CType(DefaultAttributes, Attributes)
       End If
     End Sub
 
-    ''' <summary>
-    ''' Gets a <see cref="ModelContent"/> instance for the specified document and ID.
-    ''' </summary>
-    ''' <param name="document"></param>
-    ''' <param name="guid">Must be a runtime ID within the document or a persistent content ID in the filesystem.</param>
-    ''' <returns>Returns a <see cref="ModelContent"/> instance that represents the specified Rhino content.</returns>
-    Public Shared Function FromId(document As RhinoDoc, guid As Guid) As ModelContent
+    Public Shared Function FromId(ByVal document As RhinoDoc, ByVal guid As Guid) As ModelContent
       If document Is Nothing Then Return Nothing
 
-      Dim _model_content As ModelContent = Nothing
-      ' An unknown ID leaves the result as Nothing, and the lookup's return value is not needed.
-      ModelManifest.TryGetReference(Of ModelContent)(document, guid, _model_content)
-
-      Return _model_content
+      Dim target As ModelContent = Nothing
+      ModelManifest.TryGetReference(document, guid, target)
+      Return target
     End Function
+    Protected Friend Function RuntimeId(ByVal document As RhinoDoc) As Guid?
+      If Not Attribs.RuntimeId.HasValue Then Return Nothing
 
-    ''' <summary>
-    ''' Gets the document-specific runtime guid for this content if the document matches the serial number of the specified document.
-    ''' </summary>
-    Protected Friend Overloads Function RuntimeId(document As RhinoDoc) As Guid?
-      If Me.Attribs.RuntimeId.HasValue Then
-        ' A runtime ID is only meaningful in the document that issued it. IDs recorded against
-        ' another document's serial number yield Nothing.
-        If Me.Attribs.RuntimeId.Value.ContainerId = document.RuntimeSerialNumber Then
-          Return Me.Attribs.RuntimeId.Value.ContentId
-        End If
+      ' A container id of Nothing means the id is not tied to any document and is accepted for any
+      ' document. document must not be Nothing whenever a runtime id is set.
+      If Attribs.RuntimeId.Value.ContainerId = document.RuntimeSerialNumber OrElse Attribs.RuntimeId.Value.ContainerId = Nothing Then
+        Return Attribs.RuntimeId.Value.ContentId
       End If
+
       Return Nothing
     End Function
+#End Region
 
-    ''' <inheritdoc/>
-    Public ReadOnly Property Id As Guid? Implements IGH_ModelData.Id
+#Region "Tracking properties"
+    Public ReadOnly Property Id As Guid?
       Get
-        Return Attribs.RuntimeId?.ContentId
+        Dim runtime = Attribs.RuntimeId
+
+        Return runtime?.ContentId
       End Get
     End Property
-
-    ''' <inheritdoc/>
-    Public ReadOnly Property Path As ModelContentName
+    Public ReadOnly Property Path As ModelContentName Implements IGH_ModelContent.Path
       Get
         Return Attribs.Path
       End Get
     End Property
-
-    ''' <inheritdoc/>
     Public ReadOnly Property Parent As ModelContentName
       Get
         Return Attribs.Parent
       End Get
     End Property
-
-    ''' <inheritdoc/>
-    Public Overridable ReadOnly Property Name As ModelContentName Implements IGH_ModelContent.Name
+    Public Overridable ReadOnly Property Name As ModelContentName
       Get
         Return Attribs.Name
       End Get
     End Property
 
-    ''' <inheritdoc/>
-    Public ReadOnly Property Notes As String
+    Public ReadOnly Property Notes As String Implements IGH_ModelContent.Notes
       Get
-        Return attribs.Notes
+        Return Attribs.Notes
       End Get
     End Property
-
-    ''' <inheritdoc/>
-    Public ReadOnly Property Tags As ModelTags
+    Public ReadOnly Property Tags As ModelTags Implements IGH_ModelContent.Tags
       Get
         Return Attribs.Tags
       End Get
     End Property
 
-    ''' <inheritdoc/>
-    Protected Friend Sub New(attributes As Attributes)
-      MyBase.New(CType(attributes, ModelData.Attributes))
+    Friend ReadOnly Property ContentId As String Implements Params.IGH_ModelContentData.ContentId, IGH_ModelContent.ContentId
+      Get
+        Dim currentId = Me.Id
+        Return If(currentId.HasValue, currentId.GetValueOrDefault.ToString(), Nothing)
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' The enabler that moves this kind of content between the model and Grasshopper.
+    ''' </summary>
+    Friend MustOverride ReadOnly Property ContentEnabler As ModelContentEnabler Implements IGH_ModelContent.ContentEnabler
+
+    ''' <summary>
+    ''' Adds the ids of the model content this item needs in the model, its own included.
+    ''' </summary>
+    Friend Overridable Sub GetReferences(references As ISet(Of ModelContentId)) Implements IGH_ModelContent.GetReferences
+      If Attribs.RuntimeId.HasValue Then references.Add(Attribs.RuntimeId.Value)
     End Sub
 
-    ''' <inheritdoc/>
-    Friend Sub New(attributes As Attributes, id As Guid)
-      MyBase.New(CType(attributes, ModelData.Attributes))
-      ' Instances built with an ID start as unloaded references to document content.
+    ''' <summary>
+    ''' Writes this content to the context's target document through its enabler; contentId gets its id there.
+    ''' </summary>
+    Friend Function PushContent(context As PushContentContext, ByRef contentId As String) As Boolean Implements IGH_ModelContent.PushContent
+      Return ContentEnabler.PushContent(Me, context, contentId)
+    End Function
+
+    ''' <summary>
+    ''' Loads the data of the document content this item references, from document (the active one when Nothing).
+    ''' </summary>
+    Friend Function PullReference(document As RhinoDoc) As Boolean
+      Return ContentEnabler.PullReference(Me, If(document, Instances.ActiveRhinoDoc))
+    End Function
+#End Region
+
+#Region "Creation & comparison"
+    Friend Sub New(ByVal attributes As Attributes)
+      MyBase.New(attributes)
+    End Sub
+    Friend Sub New(ByVal attributes As Attributes, ByVal id As Guid)
+      Me.New(attributes)
+
       Me.ReferenceID = id
     End Sub
-
-#Region "IEquatable"
-
-    ''' <inheritdoc/>
     Public Overrides Function GetHashCode() As Integer
-      ' Referenced content hashes by ReferenceID alone, which keeps the hash consistent with
-      ' Equals, where equal reference IDs decide equality regardless of attributes.
-      Return If(Me.ReferenceID <> Guid.Empty, Me.ReferenceID.GetHashCode(), MyBase.GetHashCode)
+      ' Referenced items hash by ReferenceID alone, so the hash stays the same across load and
+      ' unload, which replace Attribs.
+      Return If(ReferenceID = Nothing, MyBase.GetHashCode(), ReferenceID.GetHashCode())
     End Function
-
-    ''' <inheritdoc/>
-    Public Overrides Function Equals(ByVal other As Object) As Boolean
+    Public Overrides Function Equals(other As Object) As Boolean
       Return Equals(TryCast(other, ModelContent))
     End Function
-
-    ''' <inheritdoc/>
     Public Overloads Function Equals(other As ModelContent) As Boolean
       If other Is Nothing Then Return False
 
-      ' Two references to the same document content are equal when their runtime types match, even
-      ' if one is not loaded yet. References with different IDs, or unreferenced content, fall
-      ' through to the attribute comparison in ModelData.
-      If Me.IsReferencedData AndAlso other.IsReferencedData AndAlso Me.ReferenceID = other.ReferenceID Then
-        Return Me.GetType Is other.GetType
-      End If
-
       Return MyBase.Equals(CType(other, ModelData))
     End Function
-
 #End Region
 
-    ''' <inheritdoc/>
-    Friend Shared Function From(content As Object) As ModelContent
-      If content Is Nothing Then Return Nothing
-
-      Dim rh_document As RhinoDoc = Nothing
-      Dim content_id As Guid
-
-      ' Deleted components and reference components yield Nothing instead of throwing.
-      If TypeOf content Is ModelComponent Then
-        Dim model_component = CType(content, ModelComponent)
-        If model_component.IsDeleted Then Return Nothing
-        If model_component.IsReference Then Return Nothing
-
-        rh_document = model_component.Document
-        content_id = model_component.Id
-      ElseIf TypeOf content Is RenderContent Then
-        Dim render_content = CType(content, RenderContent)
-
-        ' If this is a content reference we ignore it for now.
-        If render_content.IsReference() Then Return Nothing
-
-        rh_document = render_content.DocumentOwner
-        content_id = render_content.Id
-
-      ElseIf TypeOf content Is RhinoView Then
-        Dim rh_view = CType(content, RhinoView)
-        rh_document = rh_view.Document
-        content_id = rh_view.MainViewport.Id
-      End If
-
-      ' If content is none of the handled types, the lookup runs with a Nothing document and an
-      ' empty ID. Unlike FromId, a failed lookup throws rather than returning Nothing.
-      Dim _document_content As ModelContent = Nothing
-      If Not ModelManifest.TryGetReference(Of ModelContent)(rh_document, content_id, _document_content) Then
-        Throw New InvalidCastException(String.Format("{0} not found", content_id))
-      End If
-
-      Return _document_content
-    End Function
-
+#Region "Casting"
     Public Overrides Function CastTo(Of T)(ByRef target As T) As Boolean
-      ' This branch is taken when T is GH_Guid or any type GH_Guid can be assigned to, such as
-      ' Object. It reports success even without an Id, leaving target as Nothing.
+      ' This cast succeeds even without an Id, giving Nothing as the target.
       If GetType(T).IsAssignableFrom(GetType(GH_Guid)) Then
-        If Me.Id.HasValue Then
-          target = DirectCast(CObj(New GH_Guid(Me.Id.Value)), T)
+        If Id.HasValue Then
+          target = CType(CObj(New GH_Guid(Id.GetValueOrDefault)), T)
         Else
           target = Nothing
         End If
         Return True
       Else
-        Return MyBase.CastTo(Of T)(target)
+        Return MyBase.CastTo(target)
       End If
     End Function
 
-    ''' <exclude/>
-    Protected Friend Shared Function Cast(Of A As {Attributes, New}, T As ModelContent)(source As Object) As T
-      Dim _modelData = ModelData.Cast(Of A, T)(source)
-      If _modelData IsNot Nothing Then
-        Return _modelData
+    Protected Friend Shared Shadows Function SubCast(Of A As Attributes, T As ModelContent)(ByVal source As Object) As T
+      Dim target = ModelData.Cast(Of A, T)(source)
+      If target IsNot Nothing Then Return target
+
+      ' source must not be Nothing here, because GetType is called on it. Guids are resolved only
+      ' against the active document.
+      Dim sourceType = source.GetType
+      If GetType(GH_Guid).IsAssignableFrom(sourceType) Then
+        Return TryCast(FromId(Instances.ActiveRhinoDoc, CType(source, GH_Guid).Value), T)
+      ElseIf GetType(Guid).IsAssignableFrom(sourceType) Then
+        Return TryCast(FromId(Instances.ActiveRhinoDoc, CType(source, Guid)), T)
       End If
 
-      ' Text is not resolved against a document. It builds fresh, unreferenced attributes whose
-      ' Path is the string. Any conversion failure yields Nothing.
-      Dim _type As Type = source.GetType()
-      If GetType(GH_Guid).IsAssignableFrom(_type) Then
-        Return TryCast(DirectCast(FromId(Instances.ActiveRhinoDoc, CType(source, GH_Guid).Value), Object), T)
-      ElseIf GetType(GH_String).IsAssignableFrom(_type) Then
+      Return Nothing
+    End Function
+    Protected Friend Overloads Shared Function Cast(Of A As {New, Attributes}, T As ModelContent)(ByVal source As Object) As T
+      Dim target = SubCast(Of A, T)(source)
+      If target IsNot Nothing Then Return target
+
+      Dim sourceType = source.GetType
+      If GetType(GH_String).IsAssignableFrom(sourceType) Then
         Try
-          Dim _attributes = System.Activator.CreateInstance(Of A)()
-          _attributes.Path = CType(CType(source, GH_String).Value, ModelContentName)
-          Return CType(CObj(_attributes.ToModelData()), T)
+          ' An invalid name makes the Path setter throw ArgumentException, which turns into
+          ' Nothing. Items built from text carry no RuntimeId.
+          Dim content = New A With {.Path = CType(CType(source, GH_String).Value, ModelContentName)}
+          Return DirectCast(CObj(content.ToModelData), T)
         Catch
           Return Nothing
         End Try
+      ElseIf GetType(String).IsAssignableFrom(sourceType) Then
+        Try
+          Dim content = New A With {.Path = CType(CType(source, String), ModelContentName)}
+          Return DirectCast(CObj(content.ToModelData), T)
+        Catch
+          Return Nothing
+        End Try
+      End If
+
+      Return Nothing
+    End Function
+    Public Overloads Shared Function Cast(ByVal source As Object) As ModelContent
+      'Returns nothing if the cast fails
+      If source Is Nothing Then Return Nothing
+
+      If TypeOf source Is Attributes Then Return ModelData.Cast(Of Attributes, ModelContent)(source)
+      If TypeOf source Is GH_Guid Then Return FromId(Instances.ActiveRhinoDoc, CType(source, GH_Guid).Value)
+
+      Dim document As RhinoDoc = Nothing
+      Dim targetId As Guid
+      If TypeOf source Is Rhino.DocObjects.ModelComponent Then
+        Dim component As Rhino.DocObjects.ModelComponent = CType(source, Rhino.DocObjects.ModelComponent)
+        ' Deleted components, and components from a reference model (non-zero serial number), are
+        ' never cast.
+        If component.IsDeleted Then Return Nothing
+        If component.ReferenceModelSerialNumber <> 0UL Then Return Nothing
+
+        document = component.Document
+        ' A component not attached to a document is wrapped directly from its attributes and skips
+        ' the manifest lookup.
+        If document Is Nothing Then Return TryCast(ModelComponentContent.Attributes.From(component)?.ToModelData(), ModelContent)
+        targetId = component.Id
+      ElseIf TypeOf source Is Rhino.Render.RenderContent Then
+        Dim content As Rhino.Render.RenderContent = CType(source, Rhino.Render.RenderContent)
+        If content.IsReference Then Return Nothing
+
+        document = content.DocumentOwner
+        If document Is Nothing Then Return TryCast(Rhinoceros.Render.ModelRenderContent.Attributes.From(content, Nothing)?.ToModelData(), ModelContent)
+        targetId = content.Id
+      ElseIf TypeOf source Is Rhino.Display.RhinoView Then
+        Dim view As Rhino.Display.RhinoView = CType(source, Rhino.Display.RhinoView)
+        ' Only standard modelling viewports and main page viewports are accepted.
+        If view.MainViewport.ViewportType <> Rhino.Display.ViewportType.StandardModelingViewport AndAlso
+           view.MainViewport.ViewportType <> Rhino.Display.ViewportType.PageViewMainViewport Then Return Nothing
+
+        document = view.Document
+        targetId = view.MainViewport.Id
       Else
         Return Nothing
       End If
+
+      Dim result As ModelContent = Nothing
+      Try
+        ' Any exception from the lookup, including the one raised here, is swallowed, so this cast
+        ' never throws.
+        If Not ModelManifest.TryGetReference(document, targetId, result) Then Throw New InvalidCastException(String.Format("{0} not found", targetId))
+      Catch
+      End Try
+      Return result
     End Function
 
-    ''' <inheritdoc/>
-    Public Overloads Shared Function Cast(source As Object) As ModelContent
-      Dim _data = ModelData.Cast(Of Attributes, ModelContent)(source)
-      If _data IsNot Nothing Then
-        Return DirectCast(_data, ModelContent)
-      End If
-
-      ' A Nothing source gives a Nothing type, and IsAssignableFrom(Nothing) returns False, so the
-      ' result is Nothing. Strings are not accepted here, only GH_Guid.
-      Dim _type = source?.GetType
-      If GetType(GH_Guid).IsAssignableFrom(_type) Then
-        Return ModelContent.FromId(Instances.ActiveRhinoDoc, CType(source, GH_Guid).Value)
-      Else
-        Return Nothing
-      End If
-    End Function
-
-#Region "Input/Output"
-
-    Protected Overrides Function Write(writer As GH_IO.Serialization.GH_IWriter) As Boolean
-      ' A referenced content writes only its ReferenceID and none of its attributes. The document
-      ' content is pulled again through LoadReferencedData after reading, so anything set on the
-      ' attributes of a referenced instance is not saved.
-      If ReferenceID <> Guid.Empty Then
-        writer.SetGuid("ReferenceID", ReferenceID)
+    Protected Overrides Function Write(ByVal writer As GH_IO.Serialization.GH_IWriter) As Boolean
+      ' Referenced items save only their ReferenceID and none of their attributes. After reading,
+      ' they hold no content until LoadReferencedData pulls it from a document.
+      If (ReferenceID <> Nothing) Then
+        writer.SetGuid(NameOf(ReferenceID), ReferenceID)
         Return True
       End If
 
       Return MyBase.Write(writer)
     End Function
-
-    Protected Overrides Function Read(reader As GH_IO.Serialization.GH_IReader) As Boolean
-      Dim ref_id As Guid = Guid.Empty
-      ' A stored ReferenceID takes precedence, and base attributes are then not read at all.
-      ' IsReferencedDataLoaded stays False until the reference is pulled from a document.
-      If reader.TryGetGuid("ReferenceID", ref_id) Then
-        Me.ReferenceID = ref_id
+    Protected Overrides Function Read(ByVal reader As GH_IO.Serialization.GH_IReader) As Boolean
+      Dim temp_id As Guid = Nothing
+      ' When a ReferenceID is present the base data is never read, so the item stays unloaded
+      ' until its reference is resolved.
+      If reader.TryGetGuid(NameOf(ReferenceID), temp_id) Then
+        Me.ReferenceID = temp_id
         Return True
       End If
 
       Return MyBase.Read(reader)
     End Function
 
-#End Region
+    Protected Function InternaliseData() As Boolean Implements IGH_InternaliseAwareData.InternaliseData
+      If (ReferenceID <> Nothing) Then
+        Dim backup = Attribs
 
-#End Region
-
-#Region "IGH_ReferenceData"
-
-    Protected Function InternaliseData() As Boolean Implements Types.IGH_InternaliseAwareData.InternaliseData
-      ' Clearing ReferenceID turns this into self-contained data, so the next Write stores the
-      ' full attributes. The currently held attributes are kept as the local copy.
-      If Me.ReferenceID <> Guid.Empty Then
-        Dim att_local As Attributes = Me.Attribs
-        Me.ReferenceID = Guid.Empty
-        Me.Attribs = att_local
+        ' The attributes are captured before the reference is cleared and put back afterwards, so
+        ' the item keeps its loaded values as its own data.
+        ReferenceID = Nothing 'clear this so the data object 'Type' property changes
+        Attribs = backup
       End If
 
       Return True
     End Function
-
-    Friend ReadOnly Property ContentId As String
-      Get
-        Dim _id = Me.Id
-        Return If(_id.HasValue, _id.Value.ToString(), Nothing)
-      End Get
-    End Property
-
 #End Region
 
-#Region "Override Methods"
+#Region "Model Content Serialization"
+    ''' <summary>
+    ''' Key of the dictionary, in the user dictionary of a model component, that holds the notes and tags of its content.
+    ''' </summary>
+    Friend Const UserDictionaryKey As String = "Grasshopper.ModelContent"
 
-    Friend Shared Function ExtendedAttributesEquals(left As ArchivableDictionary, right As ArchivableDictionary) As Boolean
-      Dim _left_user_dictionary As ArchivableDictionary = Nothing
-      left.TryGetDictionary(UserDictionaryKey, _left_user_dictionary)
+    Friend Shared Function ExtendedAttributesEquals(ByVal left As ArchivableDictionary, ByVal right As ArchivableDictionary) As Boolean
+      Dim leftd As ArchivableDictionary = Nothing
+      left.TryGetDictionary(UserDictionaryKey, leftd)
+      Dim rightd As ArchivableDictionary = Nothing
+      right.TryGetDictionary(UserDictionaryKey, rightd)
 
-      Dim _right_user_dictionary As ArchivableDictionary = Nothing
-      right.TryGetDictionary(UserDictionaryKey, _right_user_dictionary)
+      ' A missing enclosure or key reads as Nothing. VB string comparison treats Nothing and "" as
+      ' equal, so absent notes match empty notes. left and right must not be Nothing.
+      Dim leftText As String = If(leftd?.ContainsKey("notes"), TryCast(leftd("notes"), String), Nothing)
+      Dim rightText As String = If(rightd?.ContainsKey("notes"), TryCast(rightd("notes"), String), Nothing)
+      If leftText <> rightText Then Return False
 
-      ' A missing user dictionary or key reads as Nothing. VB string comparison treats Nothing and
-      ' "" as equal, so an absent note matches an empty one.
-      Dim _left_notes = If(_left_user_dictionary?.ContainsKey("notes"), TryCast(_left_user_dictionary("notes"), String), Nothing)
-      Dim _right_notes = If(_right_user_dictionary?.ContainsKey("notes"), TryCast(_right_user_dictionary("notes"), String), Nothing)
-      If _left_notes <> _right_notes Then Return False
-
-      Dim _left_tags = If(_left_user_dictionary?.ContainsKey("tags"), TryCast(_left_user_dictionary("tags"), String), Nothing)
-      Dim _right_tags = If(_right_user_dictionary?.ContainsKey("tags"), TryCast(_right_user_dictionary?("tags"), String), Nothing)
-      If _left_tags <> _right_tags Then Return False
+      leftText = If(leftd?.ContainsKey("tags"), TryCast(leftd("tags"), String), Nothing)
+      rightText = If(rightd?.ContainsKey("tags"), TryCast(rightd?("tags"), String), Nothing)
+      If leftText <> rightText Then Return False
 
       Return True
     End Function
+    Friend Shared Sub ExtractExtendedAttributesFrom(ByVal userDictionary As ArchivableDictionary, ByVal attributes As Attributes)
+      Dim enclosure As ArchivableDictionary = Nothing
+      If Not userDictionary.TryGetDictionary(UserDictionaryKey, enclosure) Then Return
 
-    Friend Shared Sub ExtractExtendedAttributesFrom(userDictionary As ArchivableDictionary, attributes As Attributes)
-      Dim user_dictionary_data As ArchivableDictionary = Nothing
-      ' Without the user sub-dictionary, Notes and Tags keep their current values.
-      If userDictionary.TryGetDictionary(UserDictionaryKey, user_dictionary_data) Then
-        attributes.Notes = If(user_dictionary_data.ContainsKey("notes"), TryCast(user_dictionary_data("notes"), String), Nothing)
-        attributes.Tags = CType(If(user_dictionary_data.ContainsKey("tags"), TryCast(user_dictionary_data("tags"), String), Nothing), ModelTags)
-      End If
+      ' This only runs when an enclosure exists, and then a missing key resets that value to
+      ' Nothing. With no enclosure, the attributes stay untouched.
+      attributes.Notes = If(enclosure.ContainsKey("notes"), TryCast(enclosure("notes"), String), Nothing)
+      attributes.Tags = CType(If(enclosure.ContainsKey("tags"), TryCast(enclosure("tags"), String), Nothing), ModelTags)
     End Sub
+    Friend Shared Sub ApplyExtendedAttributesTo(ByVal userDictionary As ArchivableDictionary, ByVal attributes As ModelContent)
+      Dim enclosure As ArchivableDictionary = Nothing
+      userDictionary.TryGetDictionary(UserDictionaryKey, enclosure)
 
-    Friend Shared Sub ApplyExtendedAttributesTo(userDictionary As ArchivableDictionary, attributes As ModelContent)
-      Dim _user_dictionary_data As ArchivableDictionary = Nothing
-      userDictionary.TryGetDictionary(UserDictionaryKey, _user_dictionary_data)
-
-      ' A Nothing note leaves any existing "notes" entry untouched rather than removing it.
-      ' Default tags behave the same way.
       If attributes.Notes IsNot Nothing Then
-        _user_dictionary_data = If(_user_dictionary_data, New ArchivableDictionary())
-        _user_dictionary_data.Set("notes", attributes.Notes)
+        enclosure = If(enclosure, New ArchivableDictionary())
+        enclosure.Set("notes", attributes.Notes)
       End If
 
       If Not attributes.Tags.IsDefault Then
-        _user_dictionary_data = If(_user_dictionary_data, New ArchivableDictionary())
-        ' Newline separators become ';' so the tags are stored as a single line.
-        _user_dictionary_data.Set("tags", CStr(attributes.Tags).Replace(Environment.NewLine, ";"))
+        enclosure = If(enclosure, New ArchivableDictionary())
+        ' Line breaks in the tag text are stored as ";". For example, "red" and "blue" on two
+        ' lines are stored as "red;blue".
+        enclosure.Set("tags", CStr(attributes.Tags).Replace(Environment.NewLine, ";"))
       End If
 
-      ' The sub-dictionary is removed and set again. When there was none and nothing needs
-      ' writing, no key is added.
+      ' The key is removed and set again only when an enclosure exists. With no notes, no tags and
+      ' no earlier enclosure, the key ends up absent. An existing enclosure keeps entries not
+      ' overwritten here.
       userDictionary.Remove(UserDictionaryKey)
-      If _user_dictionary_data IsNot Nothing Then userDictionary.Set(UserDictionaryKey, _user_dictionary_data)
+      If enclosure IsNot Nothing Then userDictionary.Set(UserDictionaryKey, enclosure)
     End Sub
-
 #End Region
 
-#Region "Attributes"
+#Region "GH_ItemDescription"
+    Private ReadOnly Property IGH_ItemDescription_Name As String Implements IGH_ItemDescription.Name
+      Get
+        Return CStr(Path)
+      End Get
+    End Property
+    Private ReadOnly Property IGH_ItemDescription_Identity As String Implements IGH_ItemDescription.Identity
+      Get
+        If Not Id.HasValue Then Return String.Empty
 
-    ''' <inheritdoc/>
-    Public MustInherit Class Attributes : Inherits ModelData.Attributes : Implements IStructuralEquatable, IEquatable(Of Attributes), IEquivatable(Of Attributes)
+        Return String.Format("{{{0}…}}", Id.ToString.Substring(0, 8))
+      End Get
+    End Property
+
+    Private ReadOnly Property IGH_ItemDescription_Description As String Implements IGH_ItemDescription.Description
+      Get
+        If Not IsReferencedData Then Return String.Empty
+
+        ' The name of the active document is used, or "Untitled.3dm" when there is no active
+        ' document or it has no name.
+        Return If(RhinoDoc.ActiveDoc?.Name, "Untitled.3dm")
+      End Get
+    End Property
+
+    Private Function IGH_ItemDescription_GetTypeIcon(ByVal size As Size) As Bitmap Implements IGH_ItemDescription.GetTypeIcon
+      Return Nothing
+    End Function
+
+    Protected Overridable Function RenderItem(ByVal graphics As Graphics, ByVal area As RectangleF, ByVal alpha As Integer) As Boolean
+      Return False
+    End Function
+
+    Private Function IGH_ItemDescription_Render(ByVal graphics As Graphics, ByVal area As RectangleF, ByVal alpha As Integer) As Boolean Implements IGH_ItemDescription.Render
+      Return RenderItem(graphics, area, alpha)
+    End Function
+#End Region
+
+#Region "Model Content data"
+    Public MustInherit Class Attributes : Inherits ModelData.Attributes
+      Implements IEquatable(Of Attributes), Equivalence.IEquivatable(Of Attributes), IStructuralEquatable
+
+#Region "Life cycle"
+    Protected Sub New()
+    End Sub
+    Friend Function WithRuntimeId(ByVal keepId As Boolean) As Attributes
+      If Not keepId Then RuntimeId = Nothing
+      Return Me
+    End Function
+#End Region
+
+#Region "Properties"
+    Friend Property Deleted As Boolean
+    Friend Property Notifying As Boolean
+    Friend Property RuntimeId As ModelContentId?
+    Friend ReadOnly Property Id As Guid?
+      Get
+        Dim runtime = RuntimeId
+        Return runtime?.ContentId
+      End Get
+    End Property
+
+    Friend _Path As ModelContentName
+    Public Property Path As ModelContentName
+      Get
+        Return _Path
+      End Get
+      Set(ByVal value As ModelContentName)
+        ' A default path means unset and is allowed without validation. Any other value must pass
+        ' the full component-name check (parent = Nothing).
+        If Not value.IsDefault Then
+          If Not IsValidContentName(value, Nothing) Then Throw New ArgumentException(String.Format("'{0}' is not a valid content path.", value), NameOf(Value))
+        End If
+        _Path = value
+      End Set
+    End Property
+    Public Property Parent As ModelContentName
+      Get
+        Return _Path.Parent
+      End Get
+      Set(ByVal value As ModelContentName)
+        ' The stem is kept and only the parent part is replaced. Because validation runs with
+        ' parent = True, an empty parent is accepted.
+        Dim newPath As ModelContentName = value / _Path.Stem
+
+        If Not IsValidContentName(newPath, True) Then Throw New ArgumentException(String.Format("'{0}' is not a valid content parent name.", value), NameOf(Value))
+        _Path = newPath
+      End Set
+    End Property
+    Public Property Name As ModelContentName
+      Get
+        Return _Path.Stem
+      End Get
+      Set(ByVal value As ModelContentName)
+        ' The parent part is kept and only the stem is replaced. Validation here runs with parent
+        ' = False.
+        Dim newPath As ModelContentName = _Path.Parent / value
+        If Not IsValidContentName(newPath, False) Then Throw New ArgumentException(String.Format("'{0}' is not a valid content name.", value), NameOf(Value))
+        _Path = newPath
+      End Set
+    End Property
+    Protected Friend Overridable Function IsValidContentName(ByVal value As ModelContentName, ByVal parent As Boolean?) As Boolean
+      ' A default name is never valid. Only when parent is Nothing is the text checked against
+      ' Rhino's component-name rules. Otherwise non-default names pass here unless a subclass
+      ' overrides this.
+      If value.IsDefault Then Return False
+      If parent.HasValue AndAlso parent.Value AndAlso value.IsEmpty Then Return True
+
+      If parent Is Nothing Then Return Rhino.DocObjects.ModelComponent.IsValidComponentName(CStr(value))
+      Return True
+    End Function
+
+    Public Property Notes As String
+    Public Property Tags As ModelTags
+    ''' <summary>
+    ''' Preview image drawn for this content, kept until a preview of another size is asked for.
+    ''' </summary>
+    Friend Property PreviewBitmap As Bitmap
+
+    Public Overrides Function ToString() As String
+      Return CStr(Path)
+    End Function
+#End Region
+
+#Region "Equality"
+    Public Overrides Function Equals(other As Object) As Boolean
+      Return Equals(other, Equivalence.EquivalenceComparisons.DefaultEquality)
+    End Function
+    Public Overrides Function GetHashCode() As Integer
+      Return GetHashCode(Equivalence.EquivalenceComparisons.DefaultEquality)
+    End Function
+    Protected Overridable Overloads Function GetHashCode(ByVal comparer As IEqualityComparer) As Integer
+      Return comparer.GetHashCode(Path) _
+     Xor comparer.GetHashCode(Notes) _
+     Xor comparer.GetHashCode(Tags)
+    End Function
+    Private Function IStructuralEquatable_GetHashCode(ByVal comparer As System.Collections.IEqualityComparer) As Integer Implements System.Collections.IStructuralEquatable.GetHashCode
+      Return GetHashCode(comparer)
+    End Function
+
+    Private Overloads Function Equals(ByVal other As Attributes) As Boolean Implements IEquatable(Of Attributes).Equals
+      Return Equivalents(other, Equivalence.EquivalenceComparisons.DefaultEquivalence)
+    End Function
+    Protected Overridable Overloads Function Equals(ByVal other As Object, ByVal comparer As IEqualityComparer) As Boolean
+      Return Equivalents(TryCast(other, Attributes), Equivalence.EquivalenceComparisons.AsEquivalenceComparer(comparer))
+    End Function
+    Private Overloads Function IStructuralEquatable_Equals(ByVal other As Object, ByVal comparer As IEqualityComparer) As Boolean Implements System.Collections.IStructuralEquatable.Equals
+      Return Equals(other, comparer)
+    End Function
+
+    Friend Overloads Function Equivalents(ByVal other As Attributes, ByVal comparer As Equivalence.IEquivalenceComparer) As Boolean
+      If other Is Nothing Then Return False
+      If Not comparer.Equivalents(CStr(Path), CStr(other.Path)) Then Return False
+
+      Return comparer.Equivalents(Notes, other.Notes) AndAlso
+             comparer.Equals(Tags, other.Tags)
+    End Function
+    Private Overloads Function Equivalent(ByVal other As Attributes, ByVal comparer As Equivalence.IEquivalenceComparer) As Boolean Implements Equivalence.IEquivatable(Of Attributes).Equivalents
+      Return Equivalents(other, comparer)
+    End Function
+#End Region
+
+#Region "Creation"
+    Friend Overloads Shared Function FromId(Of T As ModelContent)(ByVal document As RhinoDoc, ByVal id As Guid) As Attributes
+      Dim target As Attributes = Nothing
+
+      Dim component As Rhino.DocObjects.ModelComponent = Nothing
+      ' Attributes are looked up according to T. For any other T, lookups run in the order
+      ' component, render content, viewport, display mode, and the first hit wins.
+      If GetType(ModelComponentContent).IsAssignableFrom(GetType(T)) Then
+        component = document.Manifest.FindId(id)
+        target = ModelComponentContent.Attributes.From(component)
+      ElseIf GetType(Render.ModelRenderContent).IsAssignableFrom(GetType(T)) Then
+        target = Render.ModelRenderContent.Attributes.FromId(document, id)
+      ElseIf GetType(Display.ModelViewport).IsAssignableFrom(GetType(T)) Then
+        target = Display.ModelViewport.Attributes.From(document.Views.Find(id)?.MainViewport, Nothing)
+      ElseIf GetType(Display.ModelDisplayMode).IsAssignableFrom(GetType(T)) Then
+        target = Display.ModelDisplayMode.Attributes.From(Rhino.Display.DisplayModeDescription.GetDisplayMode(id))
+      Else
+        component = document.Manifest.FindId(id)
+        target = ModelComponentContent.Attributes.From(component)
+        If target Is Nothing Then target = Render.ModelRenderContent.Attributes.FromId(document, id)
+        If target Is Nothing Then target = Display.ModelViewport.Attributes.From(document.Views.Find(id)?.MainViewport, Nothing)
+        If target Is Nothing Then target = Display.ModelDisplayMode.Attributes.From(Rhino.Display.DisplayModeDescription.GetDisplayMode(id))
+      End If
+
+      If target Is Nothing Then Return Nothing
+
+      ' component stays Nothing for render content, viewports and display modes, so those always
+      ' get a runtime id. Reference components never do.
+      If component Is Nothing OrElse Not component.IsReference Then target.RuntimeId = New ModelContentId(document, id)
+      Return target
+    End Function
+
+    Protected Friend NotOverridable Overrides Function Write(ByVal writer As GH_IO.Serialization.GH_IWriter) As Boolean
+      If Not MyBase.Write(writer) Then Return False
+
+      ' Path is always written and read here, ahead of subclass data. Write and Read are sealed,
+      ' so subclasses extend WriteData and ReadData, and the read order must match the write
+      ' order.
+      ModelData.Write(writer, NameOf(Path), _Path)
+
+      Return WriteData(writer)
+    End Function
+    Protected Overridable Function WriteData(ByVal writer As GH_IO.Serialization.GH_IWriter) As Boolean
+      ModelData.Write(writer, NameOf(Notes), Notes)
+      ModelData.Write(writer, NameOf(Tags), Tags)
+
+      Return True
+    End Function
+    Protected Friend NotOverridable Overrides Function Read(ByVal reader As GH_IO.Serialization.GH_IReader) As Boolean
+      If Not MyBase.Read(reader) Then Return False
+
+      ModelData.Read(reader, NameOf(Path), _Path)
+
+      Return ReadData(reader)
+    End Function
+    Protected Overridable Function ReadData(ByVal reader As GH_IO.Serialization.GH_IReader) As Boolean
+      ModelData.Read(reader, NameOf(Notes), Notes)
+      ModelData.Read(reader, NameOf(Tags), Tags)
+
+      Return True
+    End Function
+#End Region
+
+
+    Friend Overridable Function AsFrozen() As Attributes
+      Return Me
+    End Function
+    ''' <summary>
+    ''' The clone happens at most once per flag. Callers share one flag across several edits, so
+    ''' only the first edit copies and later edits change that copy.
+    ''' </summary>
+    Protected Friend Shared Function CloneOnWrite(Of A As Attributes)(ByRef cloned As Boolean, ByRef attributes As A) As A
+      If Not cloned Then
+        attributes = DirectCast(attributes.Clone, A)
+        cloned = True
+      End If
+
+      Return attributes
+    End Function
+    End Class
+#End Region
+
+
+#Region "Content enabling"
+    Friend MustInherit Class ModelContentEnabler(Of TModelContent As ModelContent, TContent As Class)
+      Inherits Rhinoceros.ModelContentEnabler(Of TModelContent, TContent)
+
       Protected Sub New()
       End Sub
-
-      ''' <summary>
-      ''' Gets the document runtime ID for this component attributes.
-      ''' </summary>
-      Friend Property RuntimeId As ModelContentId?
-
-      ''' <inheritdoc/>
-      Protected Friend ReadOnly Property Id As Guid?
-        Get
-          Return Me.RuntimeId?.ContentId
-        End Get
-      End Property
-
-      ''' <inheritdoc/>
-      Public Property Path As ModelContentName
-
-      ''' <inheritdoc/>
-      Public Property Parent As ModelContentName
-        Get
-          ' Parent and Name are views over Path, where Path = Parent / Name. Setting Name to X
-          ' keeps the parent and gives Parent / X. Setting Parent to P keeps the stem and gives P
-          ' / Stem.
-          Return Me.Path.Parent
-        End Get
-        Set(value As ModelContentName)
-          Me.Path = value / Me.Path.Stem
-        End Set
-      End Property
-
-      ''' <inheritdoc/>
-      Public Property Name As ModelContentName
-        Get
-          Return Me.Path.Stem
-        End Get
-        Set(value As ModelContentName)
-          Me.Path = Me.Path.Parent / value
-        End Set
-      End Property
-
-      ''' <inheritdoc/>
-      Public Property Notes As String
-
-      ''' <inheritdoc/>
-      Public Property Tags As ModelTags
-
-      Public Overrides Function ToString() As String
-        If Not Me.Path.IsDefaultOrEmpty Then
-          Return CStr(Me.Path)
+      Protected Overrides Function SubPullContent(ByVal reference As ModelContentId) As TModelContent
+        Dim target As TModelContent = Nothing
+        If ModelManifest.TryGetReference(reference.Document, reference.ContentId, target) Then
+          Return target
+        Else
+          Return Nothing
         End If
-        ' Appending String.Empty turns a missing Id into "" instead of Nothing. A present Id is
-        ' formatted in braces, "B" style.
-        Return Me.Id?.ToString("B") & String.Empty
       End Function
 
-#Region "IEquatable"
+      Protected Overrides Function SubPullReference(ByVal modelContent As TModelContent, ByVal document As RhinoDoc) As Boolean
+        If modelContent.IsReferencedDataLoaded Then Return True
+        ' IsReferencedDataLoaded requires IsReferencedData, so this branch always returns False.
+        If Not modelContent.IsReferencedData Then Return modelContent.IsReferencedDataLoaded
 
-      ''' <inheritdoc/>
-      Public Overrides Function Equals(ByVal other As Object) As Boolean
-        Return Equals(other, EquivalenceComparisons.DefaultEquality)
-      End Function
+        Dim reference As TModelContent = Nothing
+        If document Is Nothing Then Return False
 
-      ''' <inheritdoc/>
-      Public Overrides Function GetHashCode() As Integer
-        Return GetHashCode(EquivalenceComparisons.DefaultEquality)
-      End Function
+        ' The lookup, the deleted check and the assignment all run inside one synchronized scope.
+        ' A deleted reference counts as not found.
+        Using ModelManifest.SynchronizedScope(True)
+          If Not ModelManifest.TryGetReference(document, modelContent.ReferenceID, reference) OrElse reference.Attribs.Deleted Then Return False
 
-      ''' <inheritdoc/>
-      Protected Overridable Overloads Function GetHashCode(ByVal comparer As IEqualityComparer) As Integer Implements IStructuralEquatable.GetHashCode
-        ' The hash uses the same three fields as Equivalents: Path, Notes and Tags.
-        Return comparer.GetHashCode(Me.Path) Xor comparer.GetHashCode(Me.Notes) Xor comparer.GetHashCode(Me.Tags)
-      End Function
-
-      ''' <inheritdoc/>
-      Private Overloads Function Equals(other As Attributes) As Boolean Implements IEquatable(Of Attributes).Equals
-        ' The typed overload compares with the default equivalence comparer. Equals(Object) uses
-        ' the default equality comparer.
-        Return Me.Equivalents(other, EquivalenceComparisons.DefaultEquivalence)
-      End Function
-
-      ''' <inheritdoc/>
-      Protected Overridable Overloads Function Equals(ByVal other As Object, ByVal comparer As IEqualityComparer) As Boolean Implements IStructuralEquatable.Equals
-        Return Me.Equivalents(TryCast(other, Attributes), EquivalenceComparisons.AsEquivalenceComparer(comparer))
-      End Function
-
-      ''' <inheritdoc/>
-      Friend Overloads Function Equivalents(other As Attributes, comparer As IEquivalenceComparer) As Boolean Implements IEquivatable(Of Attributes).Equivalents
-        If other Is Nothing Then Return False
-
-        ' Paths are compared in their string form.
-        If Not comparer.Equivalents(Of String)(CStr(Me.Path), CStr(other.Path)) Then Return False
-        If Not comparer.Equivalents(Me.Notes, other.Notes) Then Return False
-        ' Tags use the comparer's Equals rather than Equivalents.
-        If Not comparer.Equals(Me.Tags, other.Tags) Then Return False
-
-        Return True
-      End Function
-
-#End Region
-
-      ''' <inheritdoc/>
-      Friend Shared Shadows Function FromId(document As RhinoDoc, id As Guid) As ModelContent.Attributes
-        ' Lookup order is manifest components, render materials, views, then display modes, and
-        ' the first match wins. The result is stamped with this document's runtime ID.
-        Dim _attributes As Attributes = ModelContent.Attributes.From(document.Manifest.FindId(id))
-
-        If _attributes Is Nothing Then _attributes = Render.ModelRenderMaterial.Attributes.From(document.RenderMaterials.Find(id), Nothing)
-
-        If _attributes Is Nothing Then
-          Dim view = document.Views.Find(id)
-          If view IsNot Nothing Then
-            ' Only standard and page viewports map to attributes. Other types fall through to the
-            ' display mode lookup.
-            Select Case view.MainViewport.ViewportType
-              Case ViewportType.Standard
-                _attributes = ModelStandardViewport.Attributes.From(view.MainViewport, Nothing)
-              Case ViewportType.Page
-                _attributes = ModelPageViewport.Attributes.From(view.MainViewport, Nothing)
-            End Select
-          End If
-        End If
-
-        If _attributes Is Nothing Then
-          _attributes = ModelDisplayMode.Attributes.From(Rhino.Display.DisplayModeDescription.GetDisplayMode(id))
-        End If
-
-        If _attributes Is Nothing Then Return Nothing
-
-        _attributes.RuntimeId = New ModelContentId(document, id)
-        Return _attributes
-      End Function
-
-      Private Overloads Shared Function From(component As ModelComponent) As ModelContent.Attributes
-        If component Is Nothing Then Return Nothing
-        If component.IsDeleted Then Return Nothing
-        ' Reference components are excluded, matching ModelContent.From.
-        If component.IsReference Then Return Nothing
-
-        Select Case component.ComponentType
-          Case ModelComponentType.ModelGeometry
-            Return Model.ModelObject.Attributes.From(CType(component, RhinoObject), Nothing)
-          Case ModelComponentType.Material
-            Return Render.ModelRenderMaterial.Attributes.From(CType(component, Material), Nothing)
-          Case ModelComponentType.LinePattern
-            Return Drafting.ModelLinetype.Attributes.From(CType(component, Linetype), Nothing)
-          Case ModelComponentType.Layer
-            Return Model.ModelLayer.Attributes.From(CType(component, Layer), Nothing)
-          Case ModelComponentType.HatchPattern
-            Return Drafting.ModelHatchPattern.Attributes.From(CType(component, HatchPattern), Nothing)
-          Case ModelComponentType.DimStyle
-            Return ModelAnnotationStyle.Attributes.From(CType(component, DimensionStyle), Nothing)
-          Case ModelComponentType.InstanceDefinition
-            Return ModelInstanceDefinition.Attributes.From(CType(component, InstanceDefinition), Nothing)
-          Case Else
-            Return Nothing
-        End Select
-      End Function
-
-      ''' <summary>
-      ''' Write and Read are sealed so the order is fixed: base data, then "Path", then the subtype
-      ''' data. Subtypes extend through WriteData and ReadData, which must use the same keys in the
-      ''' same order.
-      ''' </summary>
-      Protected Friend NotOverridable Overrides Function Write(writer As GH_IO.Serialization.GH_IWriter) As Boolean
-        If Not MyBase.Write(writer) Then Return False
-
-        ' Path is written as text and then assigned back from that string, so it round-trips
-        ' through the ModelContentName conversion.
-        Dim _path As String = CType(Me.Path, String)
-        ModelData.Write(writer, "Path", _path)
-        Me.Path = CType(_path, ModelContentName)
-
-        Return WriteData(writer)
-      End Function
-
-      Protected Overridable Function WriteData(writer As GH_IO.Serialization.GH_IWriter) As Boolean
-        ModelData.Write(writer, "Notes", Me.Notes)
-
-        ' Tags are written as a single string and converted back to ModelTags afterwards.
-        Dim _tags As String = CType(Me.Tags, String)
-        ModelData.Write(writer, "Tags", _tags)
-        Me.Tags = CType(_tags, ModelTags)
-
-        Return True
-      End Function
-
-      Protected Friend NotOverridable Overrides Function Read(reader As GH_IO.Serialization.GH_IReader) As Boolean
-        If Not MyBase.Read(reader) Then Return False
-
-        ' The current Path is passed in as the starting value for the read.
-        Dim _path As String = Me.Path
-        ModelData.Read(reader, "Path", _path)
-        Me.Path = CType(_path, ModelContentName)
-
-        Return ReadData(reader)
-      End Function
-
-      Protected Overridable Function ReadData(reader As GH_IO.Serialization.GH_IReader) As Boolean
-        ModelData.Read(reader, "Notes", Me.Notes)
-
-        Dim _tags As String = Me.Tags
-        ModelData.Read(reader, "Tags", _tags)
-        Me.Tags = CType(_tags, ModelTags)
-
-        Return True
-      End Function
-    End Class
-
-#End Region
-
-#Region "GH_ModelContentEnabler"
-
-    Friend Class ModelContentEnabler(Of TModelContent As ModelContent) : Inherits Global.Grasshopper.Rhinoceros.ModelContentEnabler(Of TModelContent)
-
-      ''' <inheritdoc/>
-      Protected Overrides Function SubPullContent(reference As ModelContentId) As TModelContent
-        Dim _modelContent As TModelContent = Nothing
-        If ModelManifest.TryGetReference(Of TModelContent)(reference.Document, reference.ContentId, _modelContent) Then
-          Return _modelContent
-        End If
-        Return Nothing
-      End Function
-
-      ''' <inheritdoc/>
-      Protected Overrides Function SubPullReference(modelContent As TModelContent, document As RhinoDoc) As Boolean
-        ' Loading happens once. Unreferenced content counts as loaded right away. A failed pull
-        ' leaves the flag False, so a later call tries again.
-        If Not modelContent.IsReferencedDataLoaded Then
-          If modelContent.IsReferencedData Then
-            Dim _modelContent As TModelContent = Nothing
-            If document Is Nothing Then Return False
-            If Not ModelManifest.TryGetReference(Of TModelContent)(document, modelContent.ReferenceID, _modelContent) Then Return False
-            ' The pulled content's attributes object is assigned, not copied, so both instances
-            ' hold the same Attributes instance.
-            modelContent.Attribs = _modelContent.Attribs
-          End If
-
-          modelContent.IsReferencedDataLoaded = True ' No data to pull, already owns our own container.
-        End If
+          ' This assigns the reference's attribute instance, so both items share it rather than
+          ' holding a copy.
+          modelContent.Attribs = reference.Attribs
+        End Using
 
         Return modelContent.IsReferencedDataLoaded
       End Function
     End Class
-
-
 #End Region
-
   End Class
 End Namespace
