@@ -520,6 +520,8 @@ Public Class GrasshopperEditorObjectsTests
         ' 7.5 edited to 8, then the lines 9 and abc typed below it.
         Dim endOfLine As Point = text.PointToScreen(text.GetPositionFromCharIndex(2) + New Size(12, 4))
         Xdo("mousemove", endOfLine.X, endOfLine.Y, "click 1")
+        ' Keys go where the focus is once the click is taken.
+        Assert.True(J.WaitFor(Function() text.Focused))
         Xdo("key End BackSpace BackSpace BackSpace type 8")
         Xdo("key Return type 9")
         Xdo("key Return type abc")
@@ -550,6 +552,7 @@ Public Class GrasshopperEditorObjectsTests
     ManageCollection(number,
       Sub(dlg, text, gutter)
         ClickOn(text)
+        Assert.True(J.WaitFor(Function() text.Focused))
         Xdo("key End Return type 9")
         Assert.True(J.WaitFor(Function() text.Lines.SequenceEqual({"7.5", "9"})), String.Join("|", text.Lines))
         ClickOn(M.ControlOf(Of Button)(dlg, Function(b) b.Text = "Cancel"))
