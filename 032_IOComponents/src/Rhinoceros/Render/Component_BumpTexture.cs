@@ -73,6 +73,18 @@ namespace IOComponents.Rhinoceros.Render
       }
     }
 
+    // The bump type of a texture's content type; None for a texture of another kind.
+    static BumpTextureType BumpTypeOf(Guid typeId)
+    {
+      if (typeId == ContentUuids.CrossHatchBumpTexture) { return BumpTextureType.Crosshatch; }
+      else if (typeId == ContentUuids.GritBumpTexture) { return BumpTextureType.Grit; }
+      else if (typeId == ContentUuids.HatchBumpTexture) { return BumpTextureType.Hatch; }
+      else if (typeId == ContentUuids.LeatherBumpTexture) { return BumpTextureType.Leather; }
+      else if (typeId == ContentUuids.DotBumpTexture) { return BumpTextureType.Dot; }
+      else if (typeId == ContentUuids.SpeckleBumpTexture) { return BumpTextureType.Speckle; }
+      return BumpTextureType.None;
+    }
+
     protected override void SolveInstance(IGH_DataAccess DA)
     {
       int index = 0;
@@ -114,14 +126,8 @@ namespace IOComponents.Rhinoceros.Render
         // its type; a non-bump texture is rejected here.
         if (texture is ModelRenderTexture)
         {
-          var t = texture.AsRenderTexture().TypeId;
-          if (t == ContentUuids.CrossHatchBumpTexture) { _type = BumpTextureType.Crosshatch; }
-          else if (t == ContentUuids.GritBumpTexture) { _type = BumpTextureType.Grit; }
-          else if (t == ContentUuids.HatchBumpTexture) { _type = BumpTextureType.Hatch; }
-          else if (t == ContentUuids.LeatherBumpTexture) { _type = BumpTextureType.Leather; }
-          else if (t == ContentUuids.DotBumpTexture) { _type = BumpTextureType.Dot; }
-          else if (t == ContentUuids.SpeckleBumpTexture) { _type = BumpTextureType.Speckle; }
-          else
+          _type = BumpTypeOf(texture.AsRenderTexture().TypeId);
+          if (_type == BumpTextureType.None)
           {
             AddRuntimeMessage(GH_RuntimeMessageLevel.Error, $"The input texture is not a valid bump texture type.");
             return;
@@ -176,16 +182,7 @@ namespace IOComponents.Rhinoceros.Render
 
       if (texture is ModelRenderTexture)
       {
-        if (_type == BumpTextureType.None)
-        {
-          var t = texture.AsRenderTexture().TypeId;
-          if (t == ContentUuids.CrossHatchBumpTexture) { _type = BumpTextureType.Crosshatch; }
-          else if (t == ContentUuids.GritBumpTexture) { _type = BumpTextureType.Grit; }
-          else if (t == ContentUuids.HatchBumpTexture) { _type = BumpTextureType.Hatch; }
-          else if (t == ContentUuids.LeatherBumpTexture) { _type = BumpTextureType.Leather; }
-          else if (t == ContentUuids.DotBumpTexture) { _type = BumpTextureType.Dot; }
-          else if (t == ContentUuids.SpeckleBumpTexture) { _type = BumpTextureType.Speckle; }
-        }
+        if (_type == BumpTextureType.None) { _type = BumpTypeOf(texture.AsRenderTexture().TypeId); }
 
         int outIndex = 0;
         // Texture and type are output only when a texture or name was supplied; the name output is
