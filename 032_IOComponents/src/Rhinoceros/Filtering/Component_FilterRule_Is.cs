@@ -99,12 +99,12 @@ namespace IOComponents.Rhinoceros.Filtering
                 var hasValue = ReflectionExtensions.TryGetPropertyValue(keyValue, x, out var _value, true);
                 if (types.Contains(typeof(Types.IMissing))) return !hasValue;
                 var isNull = _value == null;
-                // A null value passes only for the "null" alias, whose set is empty, and for "void".
-                // Every other type name rejects null here, which also protects the GetType call further down.
-                if (isNull) return types.Count == 0 || types.Contains(typeof(Types.IVoid));
                 var isEmpty = _value is ICollection collection && collection.Count == 0;
                 if (types.Contains(typeof(Types.IEmpty))) return isEmpty;
                 if (types.Contains(typeof(Types.IVoid))) return isNull || isEmpty;
+                // A null value passes only for the "null" alias, whose set is empty. Every other
+                // type name rejects null here, which also protects the GetType call further down.
+                if (isNull) return types.Count == 0;
                 // "date" and "time" both contain DateTime, so the pure-date and pure-time markers
                 // tell them apart. A bare DateTime alias would be a set of one.
                 if (types.Contains(typeof(DateTime)))
@@ -133,12 +133,12 @@ namespace IOComponents.Rhinoceros.Filtering
                 var hasValue = ReflectionExtensions.TryGetPropertyValue(keyValue, x, out var _value, true);
                 if (types.Contains(typeof(Types.IMissing))) return hasValue;
                 var isNull = _value == null;
-                // For "null" (an empty set) and "void" a null value fails "is not". Any other type treats
-                // null as "not that type".
-                if (isNull) return types.Count != 0 && !types.Contains(typeof(Types.IVoid));
                 var isEmpty = _value is ICollection collection && collection.Count == 0;
                 if (types.Contains(typeof(Types.IEmpty))) return !isEmpty;
                 if (types.Contains(typeof(Types.IVoid))) return !(isNull || isEmpty);
+                // For "null" (an empty set) a null value fails "is not". Any other type treats
+                // null as "not that type".
+                if (isNull) return types.Count != 0;
                 if (types.Contains(typeof(DateTime)))
                 {
                     if (types.Contains(typeof(Types.IPureDate)))
