@@ -116,10 +116,10 @@ namespace CurveComponents
                     break;
                 case GH_QuickCastType.text:
                     {
-                        GH_Number textValue = null;
-                        // Text is converted to a number before clamping. If conversion fails,
-                        // textValue stays null and the error branch reports it.
-                        if (GH_Convert.ToGHNumber(input.QC_Text(), GH_Conversion.Both, ref textValue) && textValue != null)
+                        var textValue = new GH_Number();
+                        // Text is converted to a number before clamping. If conversion fails, the
+                        // error branch reports it.
+                        if (GH_Convert.ToGHNumber(input.QC_Text(), GH_Conversion.Both, ref textValue))
                         {
                             var number = textValue.Value;
                             DA.SetData(0, Math.Max(Math.Min(number, domain.T1), domain.T0));
