@@ -213,17 +213,13 @@ namespace IOComponents.ContentViewers
     {
       base.Enable();
       // Removing first avoids subscribing twice when Enable is called more than once.
-      if (RenderContent != null)
-      {
-        RenderContent.PreviewRendered -= PreviewRendered;
-        RenderContent.PreviewRendered += PreviewRendered;
-      }
+      RenderContent.PreviewRendered -= PreviewRendered;
+      RenderContent.PreviewRendered += PreviewRendered;
     }
 
     public override void Disable()
     {
-      if (RenderContent != null)
-        RenderContent.PreviewRendered -= PreviewRendered;
+      RenderContent.PreviewRendered -= PreviewRendered;
       base.Disable();
     }
 

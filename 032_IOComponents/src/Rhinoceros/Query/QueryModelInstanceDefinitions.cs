@@ -75,7 +75,7 @@ namespace IOComponents.Rhinoceros.Query
         // The component expires if either the old or the new state of the definition matches any
         // name pattern, so renames into or out of the filter are caught.
         foreach (Grasshopper.Kernel.Types.GH_String goo in data.AllData(true))
-          if (PassFilter(e.NewState, goo.Value, param) || (e.OldState is not null && PassFilter(e.OldState, goo.Value, param)))
+          if (PassFilter(e.NewState, goo.Value, param) || PassFilter(e.OldState, goo.Value, param))
           { DocumentModified(e.Document); break; }
       }
       else
