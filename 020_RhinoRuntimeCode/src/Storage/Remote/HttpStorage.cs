@@ -40,7 +40,7 @@ namespace Rhino.Runtime.Code.Storage.Remote
 
       try
       {
-        byte[] bytes = SendRequest(Host, HttpMethod.Get, Uri).EnsureSuccessStatusCode().Content.ReadAsByteArrayAsync().Result;
+        byte[] bytes = SendRequest(Host, HttpMethod.Get, Uri).Content.ReadAsByteArrayAsync().Result;
         m_lastTouch = DateTime.UtcNow;
         return new StorageData(bytes);
       }
@@ -62,7 +62,7 @@ namespace Rhino.Runtime.Code.Storage.Remote
       try
       {
         HttpResponseMessage response = await SendRequestAsync(Host, HttpMethod.Get, Uri);
-        return new StorageData(response.EnsureSuccessStatusCode().Content.ReadAsByteArrayAsync().Result);
+        return new StorageData(response.Content.ReadAsByteArrayAsync().Result);
       }
       catch (Exception err)
       {
@@ -91,7 +91,7 @@ namespace Rhino.Runtime.Code.Storage.Remote
         using (HttpRequestMessage request = new HttpRequestMessage(method, uri))
         {
           ConfigureRequest(request, host);
-          return await client.SendAsync(request);
+          return (await client.SendAsync(request)).EnsureSuccessStatusCode();
         }
       }
     }
