@@ -412,10 +412,6 @@ namespace Rhino.Runtime.Code.Projects
       ? GetCodes(tpath)
       : throw new ArgumentTypeException(nameof(path), typeof(TPath));
 
-    /// <summary>
-    /// The explicit cast is checked at run time and throws InvalidCastException if the shelf does
-    /// not implement the requested interface.
-    /// </summary>
     ILibraryShelf<ILibraryPath, ProjectCode> ILibrary<ProjectCode>.Traverse() => Traverse();
     ILibraryShelf<ProjectPath, ProjectCode> ILibrary<ProjectPath, ProjectCode>.Traverse() => Traverse();
     IProjectShelf ILibrary<IProjectShelf, ProjectPath, ProjectCode>.Traverse() => Traverse();

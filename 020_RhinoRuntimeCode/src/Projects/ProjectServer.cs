@@ -40,8 +40,7 @@ namespace Rhino.Runtime.Code.Projects
     /// <param name="storage">The storage backend to read from.</param>
     public virtual IProject CreateProject(IStorage storage)
     {
-      // The instance from the parameterless CreateProject must implement IStorable, or the cast
-      // throws InvalidCastException. Storage is loaded into that fresh instance before it is
+      // Storage is loaded into the fresh instance from the parameterless CreateProject before it is
       // handed to the caller, so overrides of CreateProject() decide the project type this
       // overload loads into.
       var result = CreateProject();
