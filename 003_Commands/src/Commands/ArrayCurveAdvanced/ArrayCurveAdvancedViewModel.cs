@@ -37,8 +37,6 @@ namespace Commands.Commands.ArrayCurveAdvanced
         // Cached parameter values (protected by SetProperty).
         private Curve m_target_curve;
         private bool m_repeat_segments;
-        private double m_start_percent;
-        private double m_end_percent;
         private GeometryBase m_orientation_geometry;
 
         private bool m_gc_valid = false;
@@ -667,10 +665,10 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 if (this.TargetCurve == null)
                     return;
 
-                // The cached percent only decides whether the value changed; the value actually
+                // The current percent only decides whether the value changed; the value actually
                 // used is read back from StartLocation.
-                m_start_percent = this.StartPercent;
-                if (this.SetProperty(value, ref m_start_percent, nameof(StartPercent)))
+                double start_percent = this.StartPercent;
+                if (this.SetProperty(value, ref start_percent, nameof(StartPercent)))
                 {
                     if (this.UseSpanPercent)
                     {
@@ -730,8 +728,8 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 if (this.TargetCurve == null)
                     return;
 
-                m_end_percent = this.EndPercent;
-                if (this.SetProperty(value, ref m_end_percent, nameof(EndPercent)))
+                double end_percent = this.EndPercent;
+                if (this.SetProperty(value, ref end_percent, nameof(EndPercent)))
                 {
                     if (this.UseSpanPercent)
                     {
