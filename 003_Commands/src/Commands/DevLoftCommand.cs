@@ -41,10 +41,10 @@ namespace Commands.Commands
 
     protected override Result RunCommand(RhinoDoc doc, RunMode mode)
     {
-      return RunCmdLine(doc, mode == RunMode.Scripted);
+      return RunCmdLine(doc);
     }
 
-    public Result RunCmdLine(RhinoDoc doc, bool script_mode)
+    public Result RunCmdLine(RhinoDoc doc)
     {
       Result rc = Result.Nothing;
       var vm = new DevLoftVM(doc.RuntimeSerialNumber);
@@ -80,7 +80,7 @@ namespace Commands.Commands
         vm.RulingDensity = m_ruling_density;
 
       // Both the interactive and the scripted command offer the options with the preview.
-      GetResult getrc = Rhino.Input.GetResult.Nothing;
+      GetResult getrc;
       DevRulingsConduit.Instance.vm = vm;
       DevRulingsConduit.Instance.Enabled = true;
       DevRulingsConduit.Instance.DrawCurvature = curvaturedisplay;
@@ -456,11 +456,10 @@ namespace Commands.Commands
               {
                 // The second pick is constrained to a single rail, so ct is already that rail's
                 // own parameter.
-                double other_end = ct;
                 if (rail_index == 0)
-                  vm.AddFixedRuling(rail_t, other_end);
+                  vm.AddFixedRuling(rail_t, ct);
                 else
-                  vm.AddFixedRuling(other_end, rail_t);
+                  vm.AddFixedRuling(ct, rail_t);
               }
             }
           }
