@@ -42,7 +42,6 @@ namespace Commands.Commands.Developer
     {
       _doc = doc;
       RhinoView.Modified -= OnViewModified;
-      RhinoView.Modified += OnViewModified;
 
       var x = RhinoAppSettings.GetInteger(_settingX, 0);
       var y = RhinoAppSettings.GetInteger(_settingY, 0);
@@ -57,13 +56,13 @@ namespace Commands.Commands.Developer
       // command again removes them, restores a scale of 1 and ends with Cancel.
       if (_doc.ViewUserInterface.RemoveByGroupId(Id) != 0)
       {
-        RhinoView.Modified -= OnViewModified;
         _va.HorizontalViewportScale = 1;
         _va.VerticalViewportScale = 1;
         DisplayModeDescription.UpdateDisplayMode(_displayMode);
         _doc.Views.Redraw();
         return Result.Cancel;
       }
+      RhinoView.Modified += OnViewModified;
 
       _verticalSlider = new UserInterfaceSlider()
       {
