@@ -425,8 +425,6 @@ namespace TheSwarm
       {
         if (m_desc == null)
           return false;
-        if (m_keys == null)
-          return false;
         if (m_icon == null)
           return false;
         if (m_type == SwarmProjectType.unset)
@@ -529,12 +527,9 @@ namespace TheSwarm
         writer.SetInt32("Type", (int)m_type);
       if (m_icon != null)
         writer.SetDrawingBitmap("Icon", m_icon);
-      if (m_keys != null)
+      for (int i = 0; i < m_keys.Count; i++)
       {
-        for (int i = 0; i < m_keys.Count; i++)
-        {
-          writer.SetString("Keyword", i, m_keys[i]);
-        }
+        writer.SetString("Keyword", i, m_keys[i]);
       }
       writer.SetInt32("Rate", m_rate);
       writer.SetInt32("Stat", m_stat);
@@ -566,8 +561,6 @@ namespace TheSwarm
       {
         if (reader.ItemExists("Keyword", i) == false)
           break;
-        if (m_keys == null)
-          m_keys = new List<string>();
         m_keys.Add(reader.GetString("Keyword", i));
       }
       // Write always stores Rate and Stat, so they are read without an existence check.
