@@ -320,9 +320,8 @@ Namespace Grasshopper.Kernel.Parameters
       If text.Length = 0 Then
         sender.TextBoxItem.ForeColor = SystemColors.WindowText
       Else
-        Dim val As String = text
         Dim tmp As Integer = 0
-        If GH_Convert.ToInt32(val, tmp, GH_Conversion.Secondary) Then
+        If GH_Convert.ToInt32(text, tmp, GH_Conversion.Secondary) Then
           sender.TextBoxItem.ForeColor = SystemColors.WindowText
         Else
           sender.TextBoxItem.ForeColor = Color.Red
