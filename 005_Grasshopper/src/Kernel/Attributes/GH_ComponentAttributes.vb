@@ -689,7 +689,7 @@ Namespace Grasshopper.Kernel.Attributes
       ' units, e.g. a distance of 6 gives 2.25. These static locals are created once and shared by
       ' all calls.
       Static iw As New Rhino.Geometry.Interval(3, 9)
-      Static iz As New Rhino.Geometry.Interval(3.0, 1.5)
+      Static iz As New Rhino.Geometry.Interval(InsertParamRegion.RadiusMax, InsertParamRegion.RadiusMin)
 
       Dim dst As Single = GH_GraphicsUtil.Distance(New PointF(bx, by), cursor)
       Dim nrm As Double = iw.NormalizedParameterAt(dst)
