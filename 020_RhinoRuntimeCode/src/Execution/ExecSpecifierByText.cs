@@ -79,7 +79,7 @@ namespace Rhino.Runtime.Code.Execution
               version += ".0";
             // netframework and netfx always map to the latest .NET Framework, and any version
             // given is ignored.
-            if ("netframework" == spec || "netfx" == spec || "net48" == spec || ("net" == spec && "48" == regExMatch.Groups["version"].Value))
+            if ("netframework" == spec || "netfx" == spec || ("net" == spec && "48" == regExMatch.Groups["version"].Value))
             {
               netSpecified = true;
               netConfig = TargetFramework.LatestNETFramework;
