@@ -49,9 +49,7 @@ namespace Rhino.Runtime.Code.Execution
     {
       if (paramConverterSpec is null)
         throw new ArgumentNullException(nameof(paramConverterSpec));
-      // Query can yield the same id twice, for example once from a platform and once locally;
-      // the first one in Query order is kept.
-      return new ParamConverterRegistry(Query().Where(q => paramConverterSpec.Matches(q.Id)).GroupBy(s => s.Id).ToDictionary(g => g.Key, g => g.First()));
+      return WherePasses(q => paramConverterSpec.Matches(q.Id));
     }
 
     public override ParamConverterRegistry WherePasses(Func<IParamValueConverter, bool> predicate)
@@ -59,12 +57,14 @@ namespace Rhino.Runtime.Code.Execution
       if (predicate is null)
         throw new ArgumentNullException(nameof(predicate));
 
+      // Query can yield the same id twice, for example once from a platform and once locally;
+      // the first one in Query order is kept.
       return new ParamConverterRegistry(Query().Where(q => predicate(q)).GroupBy(s => s.Id).ToDictionary(g => g.Key, g => g.First()));
     }
 
     public override ParamConverterRegistry OfType<T>()
     {
-      return new ParamConverterRegistry(Query().Where(q => q is T).GroupBy(s => s.Id).ToDictionary(g => g.Key, g => g.First()));
+      return WherePasses(q => q is T);
     }
 
     public ParamConverterRegistry OfAnyPlaform()
