@@ -291,9 +291,8 @@ namespace IOComponents.Rhinoceros.Drafting
 
             if (hatches is object)
             {
-                // This array always has one slot per joined curve; open or invalid curves leave
-                // their slot null.
-                var onlyClosed = new Curve[xsectCurves.Length];
+                // Only the valid closed curves are collected; open or invalid ones are skipped.
+                var onlyClosed = new List<Curve>();
                 for (int i = 0; i < xsectCurves.Length; i++)
                 {
                     var curve = xsectCurves[i];
@@ -304,12 +303,11 @@ namespace IOComponents.Rhinoceros.Drafting
                         // holes in a consistent way; a single loop is left as it is.
                         if (xsectCurves.Length > 1 && curve.ClosedCurveOrientation(plane) < 0)
                             curve.Reverse();
-                        onlyClosed[i] = curve;
+                        onlyClosed.Add(curve);
                     }
                 }
 
-                onlyClosed = onlyClosed.Where(c => c is object).ToArray();
-                if (onlyClosed.Length == 0) return;
+                if (onlyClosed.Count == 0) return;
 
                 // When no section style or hatch pattern is set, the fill falls back to a solid
                 // pattern.
