@@ -144,16 +144,13 @@ namespace IOComponents
           }
         }
 
-        // The file is written only when bundling reports success. A message that comes back with
-        // success is still shown as an error.
-        if (interop.TreesToDataFile(InstanceGuid, names, trees, out data, out message))
-        {
-          if (!string.IsNullOrWhiteSpace(message))
-            AddRuntimeMessage(GH_RuntimeMessageLevel.Error, message);
-          System.IO.File.WriteAllBytes(Destination, data);
-        }
-        else if (!string.IsNullOrWhiteSpace(message))
+        // The file is written only when bundling reports success. A message that comes back is
+        // shown as an error either way.
+        bool bundled = interop.TreesToDataFile(InstanceGuid, names, trees, out data, out message);
+        if (!string.IsNullOrWhiteSpace(message))
           AddRuntimeMessage(GH_RuntimeMessageLevel.Error, message);
+        if (bundled)
+          System.IO.File.WriteAllBytes(Destination, data);
       }
       catch (Exception e)
       {
