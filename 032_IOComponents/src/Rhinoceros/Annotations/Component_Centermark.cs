@@ -285,15 +285,10 @@ namespace IOComponents.Rhinoceros.Annotations
                             // For other closed planar curves the centre is the area centroid. The
                             // plane keeps the curve's X axis, and Y is built from the mark plane's
                             // normal crossed with that X axis.
-                            if (curve.IsClosed && curve.TryGetPlane(out Plane curve_plane))
+                            if (curve.IsClosed && curve.TryGetPlane(out Plane curve_plane) && AreaMassProperties.Compute(curve) is AreaMassProperties amp)
                             {
-                                using (var amp = AreaMassProperties.Compute(curve))
+                                using (amp)
                                 {
-                                    if (amp == null)
-                                    {
-                                        AddRuntimeMessage(GH_RuntimeMessageLevel.Remark, "Failed to found a curve center if no Parameter is provided.");
-                                        return;
-                                    }
                                     curve_plane = new Plane(amp.Centroid, curve_plane.XAxis, Vector3d.CrossProduct(centermarkPlane.ZAxis, curve_plane.XAxis));
                                     value = new Centermark(plane ?? curve_plane, curve_plane.Origin, double.NaN);
                                 }
