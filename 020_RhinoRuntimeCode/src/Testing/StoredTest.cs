@@ -17,7 +17,7 @@ namespace Rhino.Runtime.Code.Testing
     public class StoredTest : StorageEntry
     {
         protected readonly StoredTestCase[] m_testCases;
-        public bool HasTestCases { get; }
+        public bool HasTestCases => m_testCases.Length > 0;
 
         /// <summary>
         /// Builds a test with no test cases. The title drops the file extension and the description
@@ -28,7 +28,6 @@ namespace Rhino.Runtime.Code.Testing
             m_testCases = Array.Empty<StoredTestCase>();
             Title = Path.GetFileNameWithoutExtension(Title);
             Description = Uri.ToNormPath();
-            HasTestCases = m_testCases.Length > 0;
         }
 
         /// <summary>
@@ -40,7 +39,6 @@ namespace Rhino.Runtime.Code.Testing
             m_testCases = testCases;
             Title = $"{Path.GetFileNameWithoutExtension(Title)} ({testCases.Length})";
             Description = Uri.ToNormPath();
-            HasTestCases = m_testCases.Length > 0;
         }
 
         /// <summary>
@@ -76,17 +74,13 @@ namespace Rhino.Runtime.Code.Testing
         }
 
         /// <summary>
-        /// Yields the cases only when there is at least one, matching HasTestCases. Otherwise the
-        /// sequence is empty.
+        /// Yields the cases in order. With no cases the sequence is empty, matching HasTestCases.
         /// </summary>
         public IEnumerable<StoredTestCase> GetTestCases()
         {
-            if (m_testCases.Length > 0)
+            foreach (var test in m_testCases)
             {
-                foreach (var test in m_testCases)
-                {
-                    yield return test;
-                }
+                yield return test;
             }
         }
     }
