@@ -66,9 +66,9 @@ namespace IOComponents.Rhinoceros.Render
 
       if (Params.Input.Count > 1)
       {
-        // The warning is skipped when Name is an empty string and no input carries any data, so an
-        // untouched component stays quiet.
-        if (!valid && (string.IsNullOrEmpty(name) && Params.Input.Sum(x => x.VolatileDataCount) > 0))
+        // With neither texture nor name, warn only if some input holds data, so an untouched
+        // component stays quiet.
+        if (!valid && Params.Input.Sum(x => x.VolatileDataCount) > 0)
         {
           AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Assign a 'Name' to create a new texture, or use the 'Texture' input to modify an existing one.");
           return;

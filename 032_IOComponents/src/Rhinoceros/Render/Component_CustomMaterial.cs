@@ -99,10 +99,10 @@ namespace IOComponents.Rhinoceros.Render
             {
                 if (!valid)
                 {
-                    // The warning is raised only if no name was given and some input holds
-                    // data; when every input is empty the component stays silent and simply
-                    // produces nothing.
-                    if (string.IsNullOrEmpty(name) && Params.Input.Sum(x => x.VolatileDataCount) > 0)
+                    // With neither material nor name, warn only if some input holds data; when
+                    // every input is empty the component stays silent and simply produces
+                    // nothing.
+                    if (Params.Input.Sum(x => x.VolatileDataCount) > 0)
                     {
                         AddRuntimeMessage(GH_RuntimeMessageLevel.Warning,
                             $"Assign a 'Name' to create a new material, or use the 'Material' input to modify an existing one.");

@@ -249,10 +249,9 @@ namespace IOComponents.Rhinoceros.Render
         // Validate names.
         if (!valid)
         {
-          // With no texture and no name, the component only stops when a name is empty and some
-          // input carries data. A component with nothing connected falls through and simply emits
-          // nothing.
-          if (string.IsNullOrEmpty(name) && Params.Input.Sum(x => x.VolatileDataCount) > 0)
+          // With no texture and no name, the component only stops when some input carries data.
+          // A component with nothing connected falls through and simply emits nothing.
+          if (Params.Input.Sum(x => x.VolatileDataCount) > 0)
           {
             AddRuntimeMessage(GH_RuntimeMessageLevel.Warning,$"Assign a 'Name' to create a new texture, or use the 'Texture' input to modify an existing one.");
             return;

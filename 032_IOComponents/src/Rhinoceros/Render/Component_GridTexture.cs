@@ -199,7 +199,7 @@ namespace IOComponents.Rhinoceros.Render
       {
         // With no texture and no name, the warning shows only if some input holds data; a fully
         // empty component returns silently without an error.
-        if (!valid && ((string.IsNullOrEmpty(name) && base.Params.Input.Sum(x => x.VolatileDataCount) > 0)))
+        if (!valid && base.Params.Input.Sum(x => x.VolatileDataCount) > 0)
         {
           AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Assign a 'Name' to create a new texture, or use the 'Texture' input to modify an existing one." );
           return;

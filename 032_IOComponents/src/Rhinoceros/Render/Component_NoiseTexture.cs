@@ -398,9 +398,9 @@ namespace IOComponents.Rhinoceros.Render
       var valid = !ReferenceEquals(texture, name);
       if (Params.Input.Count > 1)
       {
-        // With no texture and no name, warn only if the name is empty and some input carries data;
-        // if every input is empty the component stays silent instead of flagging an unwired node.
-        if (!valid && (string.IsNullOrEmpty(name) && Params.Input.Sum(x => x.VolatileDataCount) > 0))
+        // With no texture and no name, warn only if some input carries data; if every input is
+        // empty the component stays silent instead of flagging an unwired node.
+        if (!valid && Params.Input.Sum(x => x.VolatileDataCount) > 0)
         {
           AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Assign a 'Name' to create a new texture, or use the 'Texture' input to modify an existing one.");
           return;

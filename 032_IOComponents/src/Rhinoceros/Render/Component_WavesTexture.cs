@@ -109,9 +109,9 @@ namespace IOComponents.Rhinoceros.Render
             {
                 if (false == valid)
                 {
-                    // With neither texture nor name, warn and stop only if the name is empty and
-                    // some input holds data; a fully unconnected component stays silent.
-                    if (string.IsNullOrEmpty(name) && 0 < Params.Input.Sum(x => x.VolatileDataCount))
+                    // With neither texture nor name, warn and stop only if some input holds
+                    // data; a fully unconnected component stays silent.
+                    if (0 < Params.Input.Sum(x => x.VolatileDataCount))
                     {
                         AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Assign a 'Name' to create a new texture, or use the 'Texture' input to modify an existing one.");
                         return;
