@@ -294,19 +294,16 @@ internal class PathOptionBundle : OptionBundle
 
             // The child is named and added on every match, then reset while it holds no more
             // than its PathLimt paths.
-            if (child is not null)
+            // The child's Name is used as the regex here, and its first capture group replaces
+            // that Name, e.g. "Foo (abc-1)" becomes "Foo" for the plug-in rule.
+            var match = Regex.Match(entry.Split(Path.DirectorySeparatorChar).LastOrDefault(), child.Name);
+
+            if (match.Groups.Count >= 2)
             {
-                // The child's Name is used as the regex here, and its first capture group replaces
-                // that Name, e.g. "Foo (abc-1)" becomes "Foo" for the plug-in rule.
-                var match = Regex.Match(entry.Split(Path.DirectorySeparatorChar).LastOrDefault(), child.Name);
+                child.Name = match.Groups[1].Value;
 
-                if (match.Groups.Count >= 2)
-                {
-                    child.Name = match.Groups[1].Value;
-
-                    if (!Children.Contains(child))
-                        Children.Add(child);
-                }
+                if (!Children.Contains(child))
+                    Children.Add(child);
             }
 
             if (child.PathLimt >= child.TruePaths.Count)
