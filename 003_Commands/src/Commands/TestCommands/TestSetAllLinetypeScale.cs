@@ -159,7 +159,6 @@ namespace Commands.Commands.TestCommands
             }
           }
         }
-        is_clicking = false;
       };
 
       var options_list = new OptionsList(true, 0, false);
