@@ -196,12 +196,10 @@ namespace Commands.UI
         }
         else
         {
-          // Skip the update when the degree was changed by the minimum point count handler.
+          // Skip the update when the degree was changed by the minimum point count handler, which
+          // clears the flag itself once its write is done.
           if (dontProcessUpdate == true)
           { 
-            // Clear the flag here so only the one degree change made by the minimum point count
-            // handler is skipped; left set, it would swallow the next change the user makes.
-            dontProcessUpdate = false;
             return;
           }
           stPtCountMin.Value = options.MinimumPointCount;
