@@ -675,7 +675,7 @@ namespace Commands.Commands.ImportExportSettings
                     dates.Add(filename);
                 }
             }
-            return dates.ToList();
+            return dates;
         }
         public int SelectedIndex { get; set; }
         [RhinoStringList(0, "SelectedIndex", NameProperty = "RhinoSettingsFilePath")]
