@@ -132,7 +132,6 @@ namespace Commands.UI
       // visibility.
       _refreshView();
       PropertyChangedEventHandler onNotificationChanged = (sender, e) => _refreshView();
-      notification.PropertyChanged += onNotificationChanged;
       Shown += (sender, e) =>
       {
         notification.PropertyChanged -= onNotificationChanged;
