@@ -74,7 +74,8 @@ namespace Commands.Commands
             var rhinoDownloadsPath = GetDownloadsFolder();
 
             // get the filename from the url, and create the full download path for the file
-            var filename = Path.GetFileName(new Uri(url).LocalPath);
+            var uri = new Uri(url);
+            var filename = Path.GetFileName(uri.LocalPath);
             var fullDownloadsDirectory = Path.Combine(rhinoDownloadsPath, "Rhino");
             Directory.CreateDirectory(fullDownloadsDirectory); // ensure the target directory exists
             var downloadPath = Path.Combine(fullDownloadsDirectory, filename);
@@ -85,7 +86,7 @@ namespace Commands.Commands
             webClient.DownloadFileCompleted += FileProtocolHandler_DownloadComplete;
             StatusBar.ShowProgressMeter(0, 100, filename, true, true);
             userToken["filename"] = downloadPath;
-            webClient.DownloadFileAsync(new Uri(url), downloadPath, userToken);
+            webClient.DownloadFileAsync(uri, downloadPath, userToken);
             while (webClient.IsBusy)
                 RhinoApp.Wait();
 
