@@ -161,11 +161,12 @@ namespace Commands.Commands.MultiMatch
             if (cmdResult == Result.Success && previewSurface != null)
             {
                 var pickedFace = inputObjRef.Face();
-                if (inputObjRef.Brep() != null && pickedFace != null && inputObjRef.Brep().Faces.Count > 1)
+                var inputBrep = inputObjRef.Brep();
+                if (inputBrep != null && pickedFace != null && inputBrep.Faces.Count > 1)
                 {
                     // Only the picked face gets the new surface; the other faces of the
                     // polysurface stay as they are.
-                    var brepCopy = inputObjRef.Brep().DuplicateBrep();
+                    var brepCopy = inputBrep.DuplicateBrep();
                     var srfIndex = brepCopy.AddSurface(previewSurface);
                     var newFace = brepCopy.Faces[pickedFace.FaceIndex];
                     newFace.ChangeSurface(srfIndex);
@@ -173,12 +174,12 @@ namespace Commands.Commands.MultiMatch
                     brepCopy.Compact();
                     doc.Objects.Replace(inputObjRef, brepCopy);
                 }
-                else if (inputObjRef.Brep() != null)
+                else if (inputBrep != null)
                 {
                     var brepFromSrf = Brep.CreateFromSurface(previewSurface);
                     // The new face takes the orientation of the source's first face so normals
                     // point the same way after the replace.
-                    brepFromSrf.Faces[0].OrientationIsReversed = inputObjRef.Brep().Faces[0].OrientationIsReversed;
+                    brepFromSrf.Faces[0].OrientationIsReversed = inputBrep.Faces[0].OrientationIsReversed;
                     doc.Objects.Replace(inputObjRef, brepFromSrf);
                 }
                 else
