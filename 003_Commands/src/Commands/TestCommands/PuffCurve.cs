@@ -442,7 +442,8 @@ namespace Commands.Commands.TestCommands
                     });
 
                     // A mesh with no interior vertices has nothing to puff and is left as null.
-                    if (heights.Max() <= 0)
+                    double maxHeight = heights.Max();
+                    if (maxHeight <= 0)
                         continue;
 
                     Point3d[] pts = new Point3d[planarMesh.Vertices.Count];
@@ -459,7 +460,7 @@ namespace Commands.Commands.TestCommands
                         // exactly 1 and form the flat top. For example, with flattenDistance 1 the
                         // cutoff is a third of the peak, and with 0.1 it is about 3.3 times the
                         // peak, so every vertex stays on the curved part.
-                        double multiplier = 3.0 * flattenDistance / heights.Max();
+                        double multiplier = 3.0 * flattenDistance / maxHeight;
 
                         Parallel.For(0, planarMesh.Vertices.Count, i =>
                         {
