@@ -288,11 +288,11 @@ namespace Commands.Commands.TestCommands
       {
         for (int i = x0; i <= x1; i++)
         {
-          double w1 = ((gx1 - i) * (gy2 - j) - (gx2 - i) * (gy1 - j)) * inv;
-          double w2 = ((gx2 - i) * (gy0 - j) - (gx0 - i) * (gy2 - j)) * inv;
-          double w0 = 1.0 - w1 - w2;
+          double w0 = ((gx1 - i) * (gy2 - j) - (gx2 - i) * (gy1 - j)) * inv;
+          double w1 = ((gx2 - i) * (gy0 - j) - (gx0 - i) * (gy2 - j)) * inv;
+          double w2 = 1.0 - w0 - w1;
           if (w0 < 0 || w1 < 0 || w2 < 0) continue;
-          double z = w1 * p0.Z + w2 * p1.Z + w0 * p2.Z;
+          double z = w0 * p0.Z + w1 * p1.Z + w2 * p2.Z;
           // The grid nodes are integer grid coordinates, so the barycentric weights are evaluated
           // directly at (i, j); a node exactly on a shared edge passes both triangles and the max
           // keeps the result independent of draw order.
