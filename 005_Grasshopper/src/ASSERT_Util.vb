@@ -107,6 +107,7 @@ Public Module ASSERT_Util
         End If
       End If
     End If
+    fDialog.Dispose()
   End Sub
 
   Sub Beep(ByVal Frequency As Integer, ByVal Duration As Integer)
