@@ -188,6 +188,7 @@ Namespace Grasshopper.Display
         End If
       Next
       'Adjust the bounding box to account for the width of our planes.
+      If (m_BBoxCache Is Nothing) Then Return
       Dim padding As Double = GH_Conduit.PlaneRadius
       m_BBoxCache.m_min -= New On3dVector(padding, padding, padding)
       m_BBoxCache.m_max += New On3dVector(padding, padding, padding)
