@@ -35,6 +35,7 @@ Public Class GH_Conduit
 #Region " BUCKETS                       "
   Protected m_Buckets As New List(Of IGH_ConduitBucket)
   Protected m_BBox As OnBoundingBox
+  Private m_BBoxComplete As Boolean = False
 #End Region
 
 #Region " ATTRIBUTES                    "
@@ -205,6 +206,7 @@ Public Class GH_Conduit
   Public Sub ResetClippingBox() Implements IGH_ConduitClippingBox.ResetClippingBox
     ' The next SC_CALCBOUNDINGBOX pass rebuilds the box from the buckets.
     m_BBox = Nothing
+    m_BBoxComplete = False
   End Sub
 
   ''' <summary>
@@ -829,10 +831,9 @@ Public Class GH_Conduit
     ' Clipping box and other bounding boxes have been pre-calculated.
     ' All we need to do here is grow the clipping box.
 
-    If m_BBox IsNot Nothing Then Exit Sub
-    ' This block runs only when no box exists yet. A box already present, including one grown by
-    ' the AddTemp methods, is kept as is: buckets are not asked to grow it and no padding is
-    ' added.
+    If m_BBoxComplete Then Exit Sub
+    ' This block runs once after each reset. A box already grown by the AddTemp methods is
+    ' grown further by the buckets and then padded.
     For Each bucket As IGH_ConduitBucket In m_Buckets
       bucket.Grow(Me)
     Next
@@ -843,6 +844,7 @@ Public Class GH_Conduit
       Dim padding As Double = 1.0 + (m_BBox.Diagonal().Length * 0.02)
       m_BBox.m_min -= New On3dVector(padding, padding, padding)
       m_BBox.m_max += New On3dVector(padding, padding, padding)
+      m_BBoxComplete = True
     End If
   End Sub
 
