@@ -84,8 +84,8 @@ Namespace Grasshopper
       ' Add the warnings/errors that may exist.
       For Each e As Diagnostic In emitResult.Diagnostics
         ' Errors (warning level 0) are always kept. A warning is kept only when its level is at
-        ' least options.WarningLevel.
-        If e.WarningLevel <= 0 OrElse e.WarningLevel >= options.WarningLevel Then
+        ' most options.WarningLevel.
+        If e.WarningLevel <= 0 OrElse e.WarningLevel <= options.WarningLevel Then
           Dim lineSpan = e.Location.GetLineSpan()
 
           ' Roslyn positions are zero-based and passed through unchanged, so the first line
