@@ -173,6 +173,7 @@ Partial Public Class GH_AlignControl
 
     Dim B As New Drawing2D.HatchBrush(Drawing2D.HatchStyle.DarkDownwardDiagonal, Me.BackColor, GH_GraphicsUtil.Colour_Offset(Me.BackColor, -20))
     e.Graphics.FillRectangle(B, bounds)
+    B.Dispose()
 
     DrawRegions(e.Graphics, bounds)
 
