@@ -532,11 +532,13 @@ Namespace Grasshopper.GUI.Base
 
       ' Elements(0) is the transform's M11. At 1 the canvas is unscaled and pixel-exact drawing
       ' looks sharper; otherwise it is antialiased.
-      If G.Transform.Elements(0) = 1.0F Then
+      Dim xform As Matrix = G.Transform
+      If xform.Elements(0) = 1.0F Then
         G.SmoothingMode = SmoothingMode.None
       Else
         G.SmoothingMode = SmoothingMode.HighQuality
       End If
+      xform.Dispose()
 
       ' Brushes and Pens members are shared stock objects, so neither this method nor RenderGrip
       ' disposes them.
@@ -609,6 +611,7 @@ Namespace Grasshopper.GUI.Base
       bshadow.WrapMode = WrapMode.TileFlipXY
       G.FillPath(bshadow, shadowPath)
       bshadow.Dispose()
+      shadowPath.Dispose()
     End Sub
     Public Sub RenderSliceSilhouetteEdges(G As Graphics)
       Dim slicePen As New Pen(Color.Black)
