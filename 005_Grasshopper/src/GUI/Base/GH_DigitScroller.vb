@@ -83,7 +83,7 @@ Namespace Grasshopper.GUI.Base
     Public Property Value() As Decimal
       Get
         ' Reading back the text form yields exactly the row's digits with the primary sign.
-        Return Decimal.Parse(Me.ToString())
+        Return Decimal.Parse(Me.ToString(), System.Globalization.CultureInfo.InvariantCulture)
       End Get
       Set(newValue As Decimal)
         ' An equal value returns early and leaves any preview and Offset in place. Otherwise Reset
@@ -146,8 +146,9 @@ Namespace Grasshopper.GUI.Base
           str &= "0"
         Next i
 
+        If m_digit0.Count - 1 = Me.Radix Then str &= "."
         str &= "1"
-        Return Decimal.Parse(str)
+        Return Decimal.Parse(str, System.Globalization.CultureInfo.InvariantCulture)
       End Get
     End Property
 
@@ -235,7 +236,7 @@ Namespace Grasshopper.GUI.Base
           str &= 9
         Next i
 
-        Return System.Math.Min(Decimal.Parse(str), m_max)
+        Return System.Math.Min(Decimal.Parse(str, System.Globalization.CultureInfo.InvariantCulture), m_max)
       End Get
     End Property
     Private ReadOnly Property LogicalMinimum() As Decimal
@@ -246,7 +247,7 @@ Namespace Grasshopper.GUI.Base
           str &= 9
         Next i
 
-        Return System.Math.Max(Decimal.Parse(str), m_min)
+        Return System.Math.Max(Decimal.Parse(str, System.Globalization.CultureInfo.InvariantCulture), m_min)
       End Get
     End Property
     Public Property Maximum() As Decimal
@@ -449,6 +450,7 @@ Namespace Grasshopper.GUI.Base
         For i As Integer = 0 To Me.DigitCount - 1
           m_digit0(i) = m_digit1(i)
         Next i
+        m_pos0 = m_pos1
 
       Else
         For i As Integer = 0 To Me.DigitCount - 1
