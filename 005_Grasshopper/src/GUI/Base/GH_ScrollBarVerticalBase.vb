@@ -96,9 +96,9 @@ Namespace Grasshopper.GUI.Base
       ' The bar scales with the visible fraction, e.g. 100 / 400 gives 25, but never less than
       ' Minimum.
       Dim ratio As Double = CType(Display, Double) / CType(Content, Double)
-      Dim barheight As Double = (Display * ratio)
+      Dim barheight As Double = (rail.Height * ratio)
       If barheight < Minimum Then barheight = Minimum
-      Dim travel As Double = (Display - barheight)
+      Dim travel As Double = (rail.Height - barheight)
       Dim y0 As Double = rail.Y + (OffsetNormalised * travel)
       Dim y1 As Double = y0 + barheight
 
