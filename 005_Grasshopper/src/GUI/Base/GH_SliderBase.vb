@@ -628,7 +628,7 @@ Namespace Grasshopper.GUI.Base
             End If
 
             ' Gives 10^-digits. Example: 3 digits builds "0.001".
-            Return Decimal.Parse("0." & New String("0"c, Me.DecimalPlaces - 1) & "1")
+            Return Decimal.Parse("0." & New String("0"c, Me.DecimalPlaces - 1) & "1", System.Globalization.CultureInfo.InvariantCulture)
 
           Case GH_SliderAccuracy.Integer
             Return 1
@@ -733,6 +733,7 @@ Namespace Grasshopper.GUI.Base
           ' For Float, a maximum below the minimum is lifted just above it by a millionth of their
           ' gap. Example: min 10 and max 0 give max 10.00001.
           m_max = Math.Max(m_max, m_min + ((0.000001D) * Math.Abs(m_max - m_min)))
+          If (m_max <= m_min) Then m_max = m_min + Me.Epsilon
       End Select
     End Sub
 
