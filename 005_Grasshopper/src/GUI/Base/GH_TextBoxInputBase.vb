@@ -18,6 +18,7 @@ Namespace Grasshopper.GUI.Base
     Private _ownerControl As Control
     Private _inputPanel As GH_DoubleBufferedPanel
     Private _inputTextBox As TextBox
+    Private _scaledFont As Font
 
     Private _bounds As Rectangle
     Private _buttonHover As Integer = -1
@@ -92,7 +93,12 @@ Namespace Grasshopper.GUI.Base
         End If
       End If
 
+      _inputPanel.Dispose()
       _inputPanel = Nothing
+      If _scaledFont IsNot Nothing Then
+        _scaledFont.Dispose()
+        _scaledFont = Nothing
+      End If
 
       If _ownerControl IsNot Nothing Then
         ' Give keyboard focus back to the control the box was shown over.
@@ -174,6 +180,7 @@ Namespace Grasshopper.GUI.Base
       Else
         Dim size = Font.SizeInPoints * transform.Elements(0)
         Dim font_x As Font = Kernel.GH_FontServer.NewFont(Font, size)
+        _scaledFont = font_x
         _inputTextBox.Font = font_x
       End If
 
@@ -220,9 +227,10 @@ Namespace Grasshopper.GUI.Base
           ' In multiline mode Ctrl+Enter is left to the text box, and only plain Enter accepts.
           If tb.AcceptsReturn AndAlso e.Control Then Return
           e.Handled = True
+          Dim text = tb.Text
           ' The box is closed before the callback, so a callback that opens a new box keeps it.
           HideTextInputBox()
-          HandleTextInputAccepted(tb.Text)
+          HandleTextInputAccepted(text)
         ' Cancel and Escape close the box without accepting the text.
         Case Keys.Cancel, Keys.Escape
           e.Handled = True
