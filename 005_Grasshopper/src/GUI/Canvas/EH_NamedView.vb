@@ -98,6 +98,14 @@ Public Class EH_NamedView
     Dim cx0 As Single = cv.Viewport.CanvasMidPoint.X
     Dim cy0 As Single = cv.Viewport.CanvasMidPoint.Y
     Dim expz0 As Single = cv.Viewport.Zoom
+    Dim endMid As PointF = Me.Anchor
+    If Me.IsTargetAnchor Then
+      Me.SetToViewport(cv.Viewport)
+      endMid = cv.Viewport.CanvasMidPoint
+      cv.Viewport.Zoom = expz0
+      cv.Viewport.CanvasMidPoint = New PointF(cx0, cy0)
+      cv.Viewport.ComputeProjection()
+    End If
 
     While True
       Dim df As TimeSpan = DateTime.Now - Stime
@@ -106,8 +114,8 @@ Public Class EH_NamedView
       Dim t As Single = Convert.ToSingle(df.TotalMilliseconds / length)
       ' Cosine ease: t 0 gives 0, 0.5 gives 0.5, 1 gives 1, with zero slope at both ends.
       t = Convert.ToSingle(-0.5 * Math.Cos(t * Math.PI) + 0.5)
-      Dim cx As Single = Me.BlendSingle(cx0, Me.Anchor.X, t)
-      Dim cy As Single = Me.BlendSingle(cy0, Me.Anchor.Y, t)
+      Dim cx As Single = Me.BlendSingle(cx0, endMid.X, t)
+      Dim cy As Single = Me.BlendSingle(cy0, endMid.Y, t)
       ' Zoom is blended in reciprocal space, e.g. from 1 to 4 at t = 0.5 gives 1 / ((1 + 0.25) /
       ' 2) = 1.6, not 2.5.
       Dim expz As Single = Me.BlendSingleExponential(expz0, Me.Zoom, t)
@@ -122,8 +130,9 @@ Public Class EH_NamedView
 
     ' Zoom goes in before CanvasMidPoint because that setter projects through the current zoom.
     cv.Viewport.Zoom = Me.Zoom
-    cv.Viewport.CanvasMidPoint = Me.Anchor
+    cv.Viewport.CanvasMidPoint = endMid
     cv.Viewport.ComputeProjection()
+    If Me.IsTargetAnchor Then Me.SetToViewport(cv.Viewport)
     cv.Regen()
 
   End Sub
