@@ -219,6 +219,7 @@ Namespace Grasshopper.GUI.Canvas
       Next
 
       pen.Dispose()
+      fill.Dispose()
 
     End Sub
     Public Sub DrawStateFlags(ByVal iDef As EH_Definition)
@@ -251,6 +252,7 @@ Namespace Grasshopper.GUI.Canvas
           End Select
         End If
       Next
+      sf.Dispose()
     End Sub
     Public Sub DrawNoDefinitionMessage()
       Dim gt As Matrix = m_Canvas.Graphics.Transform
@@ -585,30 +587,37 @@ Namespace Grasshopper.GUI.Canvas
     End Function
     Protected Function GenerateWirePen_Dynamic() As Pen
       Dim pen As New Pen(Palette.Foreground, 3.0F)
-      pen.CustomStartCap = ArrowLineCap()
+      Dim cap As CustomLineCap = ArrowLineCap()
+      pen.CustomStartCap = cap
+      cap.Dispose()
       ' With a width of 3 this gives 6-unit dashes and 3-unit gaps.
       pen.DashPattern = New Single() {0.5F * 4, 1.0F}
       pen.LineJoin = LineJoin.Round
       Return pen
     End Function
     Protected Function GenerateWirePen_WireLess(ByVal A As PointF, ByVal B As PointF, ByVal A_Selected As Boolean, ByVal B_Selected As Boolean, ByVal Empty As Boolean) As Pen
-      Dim pen As New Pen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 4.0F)
+      Dim pen As Pen = WirePen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 4.0F)
       pen.DashCap = DashCap.Round
       ' Near-zero dashes with round caps render as dots about every 4 units.
       pen.DashPattern = New Single() {0.1F, 1.0F}
       pen.LineJoin = LineJoin.Round
       Return pen
     End Function
+    Private Function WirePen(ByVal fill As Brush, ByVal width As Single) As Pen
+      Dim pen As New Pen(fill, width)
+      fill.Dispose()
+      Return pen
+    End Function
     Protected Function GenerateWirePen_Static_Generic(ByVal A As PointF, ByVal B As PointF, ByVal A_Selected As Boolean, ByVal B_Selected As Boolean, ByVal Empty As Boolean) As Pen
-      Return New Pen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 3.0!)
+      Return WirePen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 3.0!)
     End Function
     Protected Function GenerateWirePen_Static_Item(ByVal A As PointF, ByVal B As PointF, ByVal A_Selected As Boolean, ByVal B_Selected As Boolean, ByVal Empty As Boolean) As Pen
-      Return New Pen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 3.0!)
+      Return WirePen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 3.0!)
     End Function
     Protected Function GenerateWirePen_Static_List(ByVal A As PointF, ByVal B As PointF, ByVal A_Selected As Boolean, ByVal B_Selected As Boolean, ByVal Empty As Boolean) As Pen
       '// Deny compound lines when zoomed out all the way
       If (m_Canvas.Graphics.Transform.Elements(0) < 0.5F) Then Return GenerateWirePen_Static_Item(A, B, A_Selected, B_Selected, Empty)
-      Dim wire As New Pen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 5.0!)
+      Dim wire As Pen = WirePen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 5.0!)
       ' Dash lengths and compound bands are fractions of the 5-unit pen width. Here two 2-unit
       ' strands sit around a 1-unit gap.
       wire.CompoundArray = New Single() {0.0F, 0.4F, 0.6F, 1.0F}
@@ -617,7 +626,7 @@ Namespace Grasshopper.GUI.Canvas
     Protected Function GenerateWirePen_Static_Tree(ByVal A As PointF, ByVal B As PointF, ByVal A_Selected As Boolean, ByVal B_Selected As Boolean, ByVal Empty As Boolean) As Pen
       '// Deny compound lines when zoomed out all the way
       If (m_Canvas.Graphics.Transform.Elements(0) < 0.5F) Then Return GenerateWirePen_Static_Item(A, B, A_Selected, B_Selected, Empty)
-      Dim wire As New Pen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 5.0!)
+      Dim wire As Pen = WirePen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 5.0!)
       wire.DashCap = DashCap.Round
       ' Dashes are 15 units on, 2.5 off; the 0.35/0.65 bands give 1.75-unit strands and a 1.5-unit
       ' gap.
