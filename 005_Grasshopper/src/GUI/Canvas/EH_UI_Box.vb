@@ -84,6 +84,7 @@ Namespace Grasshopper.GUI.Canvas
         ''' The grip sits on the right edge of Box, and Y is rounded as for input grips.
         ''' </summary>
         Public Sub AddOutputGrip(ByVal Y As Single)
+            If Single.IsNaN(Y) Then Return
             AddOutputGrip(New Point(m_Box.Right, System.Convert.ToInt32(Y)))
         End Sub
         Public Sub AddOutputGrip(ByVal X As Single, ByVal Y As Single)
@@ -230,6 +231,7 @@ Namespace Grasshopper.GUI.Canvas
             Dim BrushShade As Pen
             TopShade = New Drawing2D.LinearGradientBrush(m_Box, Color.FromArgb(255, 255, 255, 255), Color.FromArgb(100, 255, 255, 255), Drawing2D.LinearGradientMode.Vertical)
             BrushShade = New Pen(TopShade)
+            TopShade.Dispose()
             Return BrushShade
         End Function
 #End Region
@@ -564,7 +566,11 @@ Namespace Grasshopper.GUI.Canvas
             G.DrawPath(Pens.Black, OuterPath)
             ' The inner contour draws only above half zoom. At exactly 0.5, grips still draw but
             ' this contour does not.
-            If G.Transform.Elements(0) > 0.5 Then G.DrawPath(InnerContourPen, InnerPath)
+            If G.Transform.Elements(0) > 0.5 Then
+                Dim ContourPen As Pen = InnerContourPen()
+                G.DrawPath(ContourPen, InnerPath)
+                ContourPen.Dispose()
+            End If
         End Sub
         Public Sub Internal_RenderOutlines_03(ByVal G As Graphics, ByVal pen As Pen)
             G.DrawPath(pen, OuterPath)
