@@ -149,7 +149,7 @@ Partial Public NotInheritable Class EH_Viewport
 
       If bAdjustTarget Then
         Dim rgn As RectangleF = Me.VisibleRegion
-        Dim Pt As New PointF(0.5F * (rgn.Left + rgn.Right), 0.5F * (rgn.Top + rgn.Bottom))
+        Dim Pt As PointF = Me.ControlMidPoint
         Dim Xf As New On2fVector(Me.Tx - Pt.X, Me.Ty - Pt.Y) : Xf *= (value / m_Zoom)
         Me.Target = New Point(Convert.ToInt32(Pt.X + Xf.x), Convert.ToInt32(Pt.Y + Xf.y))
       End If
