@@ -146,6 +146,15 @@ Namespace Grasshopper.GUI.Canvas
 
         End Function
 
+        Public Overrides Function CanShowObjectMenu([object] As IGH_DocumentObject) As Boolean
+
+            For Each cv In Me.RelevantValidators()
+                If (cv.CanShowObjectMenu([object]) = False) Then Return False
+            Next
+            Return True
+
+        End Function
+
         Public Overrides Function CanShowComponentSearchBox(pt As PointF) As Boolean
 
             For Each cv In Me.RelevantValidators()
@@ -159,6 +168,15 @@ Namespace Grasshopper.GUI.Canvas
 
             For Each cv In Me.RelevantValidators()
                 If (cv.CanCreateWire(source, target) = False) Then Return False
+            Next
+            Return True
+
+        End Function
+
+        Public Overrides Function CanDeleteWire(source As IGH_Param, target As IGH_Param) As Boolean
+
+            For Each cv In Me.RelevantValidators()
+                If (cv.CanDeleteWire(source, target) = False) Then Return False
             Next
             Return True
 
