@@ -702,7 +702,10 @@ Public Class GH_Capsule
   Public Sub Render(ByVal G As Graphics, ByVal icon As Image, ByVal style As GH_PaletteStyle)
     ' Elements(0) is M11 of the current transform, which equals the horizontal zoom when there is
     ' no rotation or shear. A zoom of 2 gives 2.
-    Dim scaleX As Single = G.Transform.Elements(0)
+    Dim scaleX As Single
+    Using xform As Matrix = G.Transform
+      scaleX = xform.Elements(0)
+    End Using
 
     ' A translucent fill, alpha below 255, uses the alternative grips. Layers are painted in
     ' order: grips, background, highlight, outline, then content, each over the previous.
