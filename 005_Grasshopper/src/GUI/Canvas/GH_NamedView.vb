@@ -57,13 +57,13 @@ Namespace Grasshopper.GUI.Canvas
       If (target.X < region.X) Then
         offX = region.X - target.X
       ElseIf (target.X > region.Right) Then
-        offX = target.X - region.Right
+        offX = region.Right - target.X
       End If
 
       If (target.Y < region.Y) Then
         offY = region.Y - target.Y
       ElseIf (target.Y > region.Bottom) Then
-        offY = target.Y - region.Bottom
+        offY = region.Bottom - target.Y
       End If
 
       m_point.X = view.Tx + offX
