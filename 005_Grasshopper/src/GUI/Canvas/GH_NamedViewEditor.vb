@@ -27,7 +27,7 @@ Public Class GH_NamedViewEditor
     ' view.
     m_view = view
     txtName.Text = view.Name
-    txtAnchor.Text = String.Format("{0:0.0}, {1:0.0}", view.Point.X, view.Point.Y)
+    txtAnchor.Text = String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.0}, {1:0.0}", view.Point.X, view.Point.Y)
 
     ' The view zoom is a factor. Round it to two decimals, then scale to percent, so 1.234 becomes
     ' 1.23 and then 123.
@@ -86,19 +86,19 @@ Public Class GH_NamedViewEditor
     If (split.Length = 2) Then
       Dim x As Single = 0.0F
       Dim y As Single = 0.0F
-      If Not Single.TryParse(split(0), x) Then
+      If Not Single.TryParse(split(0), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, x) Then
         txtAnchor.BackColor = Drawing.Color.Red
         Exit Sub
       End If
 
-      If Not Single.TryParse(split(1), y) Then
+      If Not Single.TryParse(split(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, y) Then
         txtAnchor.BackColor = Drawing.Color.Red
         Exit Sub
       End If
 
       m_view.Point = New Drawing.PointF(x, y)
       ' Only the text is rounded to one decimal. The view keeps the full parsed values.
-      txtAnchor.Text = String.Format("{0:0.0}, {1:0.0}",
+      txtAnchor.Text = String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.0}, {1:0.0}",
                                      x, y)
     Else
       txtAnchor.BackColor = Drawing.Color.Red
