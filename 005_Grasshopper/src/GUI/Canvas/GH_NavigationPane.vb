@@ -144,6 +144,7 @@ Namespace Grasshopper.GUI.Canvas
       Draw_Background(G)
       Draw_Wires(G, def.Attributes)
       Draw_Objects(G, def.Objects)
+      G.Dispose()
 
       Return True
     End Function
@@ -154,6 +155,7 @@ Namespace Grasshopper.GUI.Canvas
     Private Sub Draw_Background(ByVal G As Graphics)
       Dim pen1 As New HatchBrush(HatchStyle.Cross, GH_GraphicsUtil.Colour_Offset(SystemColors.Control, -10), SystemColors.Control)
       G.FillRectangle(pen1, -1, -1, Width + 2, Height + 2)
+      pen1.Dispose()
     End Sub
 
     ''' <summary>
@@ -259,6 +261,8 @@ Namespace Grasshopper.GUI.Canvas
 
       G.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
       G.FillPath(Brushes.Black, path)
+      path.Dispose()
+      trans.Dispose()
 
     End Sub
 
@@ -274,6 +278,8 @@ Namespace Grasshopper.GUI.Canvas
 
         G.DrawRectangle(lightPn, box.X + 1, box.Y + 1, box.Width - 1, box.Height - 1)
         G.DrawRectangle(darkPn, box.X, box.Y, box.Width - 1, box.Height - 1)
+        lightPn.Dispose()
+        darkPn.Dispose()
       End If
 
       G.DrawRectangle(Drawing.Pens.Black, box)
@@ -288,6 +294,7 @@ Namespace Grasshopper.GUI.Canvas
       G.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
       G.DrawPath(w_pen, w_path)
       w_pen.Dispose()
+      w_path.Dispose()
     End Sub
 
   End Class
