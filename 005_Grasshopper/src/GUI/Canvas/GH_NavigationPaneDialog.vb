@@ -178,6 +178,7 @@ Namespace Grasshopper.GUI.Canvas
                 AddHandler view.SmoothFrame, AddressOf NamedView_SmoothFrame
                 view.SetToViewport(Me.Canvas, 200)
                 Refresh()
+                m_mouseMoved = True
               End If
             Case MouseMode.Drag
               m_mouseMode = MouseMode.Pan
@@ -231,6 +232,7 @@ Namespace Grasshopper.GUI.Canvas
 
           Dim icon As Bitmap = My.Resources.Res_GUI.DragWindow_20x20
           GH_GraphicsUtil.RenderIcon(e.Graphics, DragRegion(), icon)
+          icon.Dispose()
 
           Dim icon_close As Bitmap = Nothing
           If (m_mouseMode = MouseMode.Close) Then
