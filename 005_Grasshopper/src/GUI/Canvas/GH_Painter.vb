@@ -128,15 +128,15 @@ Namespace Grasshopper.GUI.Canvas
             ' painter for the life of the process. After that, failures are only drawn as crosses.
             If DrawingFailCount >= 0 Then
               RhinoApp.WriteLine(String.Format("Error during canvas drawing ({0}):", DrawingFailCount))
-              RhinoApp.WriteLine("  Object Name → " & obj.Name)
-              RhinoApp.WriteLine("  Object Guid → " & obj.InstanceGuid.ToString())
+              RhinoApp.WriteLine("  Object Name → " & If(obj Is Nothing, "?", obj.Name))
+              RhinoApp.WriteLine("  Object Guid → " & If(obj Is Nothing, "?", obj.InstanceGuid.ToString()))
               RhinoApp.WriteLine("  Message → " & ex.Message)
               RhinoApp.WriteLine("  Source → " & ex.Source)
               RhinoApp.WriteLine()
               DrawingFailCount -= 1
             End If
 
-            DrawFailedObject(g, obj.Attributes.Bounds)
+            If (obj IsNot Nothing AndAlso obj.Attributes IsNot Nothing) Then DrawFailedObject(g, obj.Attributes.Bounds)
           End Try
         Next i
       Catch ex As Exception
@@ -670,7 +670,9 @@ Namespace Grasshopper.GUI.Canvas
       End Select
 
       Dim dynaPen As New Pen(Color.FromArgb(255, dynaCol), 3)
-      dynaPen.CustomStartCap = ArrowLineCap()
+      Dim arrowCap As CustomLineCap = ArrowLineCap()
+      dynaPen.CustomStartCap = arrowCap
+      arrowCap.Dispose()
       ' Dash lengths are multiples of the pen width, so at width 3 this is 6 on and 3 off.
       dynaPen.DashPattern = {2.0F, 1.0F}
       dynaPen.LineJoin = LineJoin.Round
@@ -680,6 +682,7 @@ Namespace Grasshopper.GUI.Canvas
       Dim fill As Brush = GenerateWirePen_Fill(a, b, asel, bsel, empty)
 
       Dim gap_pen As New Pen(fill, 4)
+      fill.Dispose()
       gap_pen.DashCap = Drawing2D.DashCap.Round
       ' Very short dashes with round caps render as a row of dots about one pen width apart.
       gap_pen.DashPattern = {0.1F, 1.0F}
@@ -688,7 +691,9 @@ Namespace Grasshopper.GUI.Canvas
       Return gap_pen
     End Function
     Private Function GenerateWirePen_Static_Generic(A As PointF, B As PointF, A_Selected As Boolean, B_Selected As Boolean, Empty As Boolean) As Pen
-      Return New Pen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 3)
+      Using fill As Brush = GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty)
+        Return New Pen(fill, 3)
+      End Using
     End Function
     Private Function GenerateWirePen_Static_Faint() As Pen
       Dim alphaPen As New Pen(Color.FromArgb(50, GH_Skin.wire_default), 1.5F)
@@ -696,7 +701,9 @@ Namespace Grasshopper.GUI.Canvas
       Return alphaPen
     End Function
     Private Function GenerateWirePen_Static_Item(A As PointF, B As PointF, A_Selected As Boolean, B_Selected As Boolean, Empty As Boolean) As Pen
-      Return New Pen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 3)
+      Using fill As Brush = GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty)
+        Return New Pen(fill, 3)
+      End Using
     End Function
     Private Function GenerateWirePen_Static_List(A As PointF, B As PointF, A_Selected As Boolean, B_Selected As Boolean, Empty As Boolean) As Pen
       ' Below half scale, the strands of a double line would merge, so the single item pen is used
@@ -704,7 +711,9 @@ Namespace Grasshopper.GUI.Canvas
       If (m_canvas.Graphics.Transform.Elements(0) < 0.5F) Then
         Return GenerateWirePen_Static_Item(A, B, A_Selected, B_Selected, Empty)
       Else
-        Dim rndrPen As New Pen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 5)
+        Dim fill As Brush = GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty)
+        Dim rndrPen As New Pen(fill, 5)
+        fill.Dispose()
         ' On a 5 unit pen this gives two 2 unit strands with a 1 unit gap.
         rndrPen.CompoundArray = {0.0F, 0.4F, 0.6F, 1.0F}
         Return rndrPen
@@ -715,7 +724,9 @@ Namespace Grasshopper.GUI.Canvas
       If (m_canvas.Graphics.Transform.Elements(0) < 0.5F) Then
         Return GenerateWirePen_Static_Item(A, B, A_Selected, B_Selected, Empty)
       Else
-        Dim rndrPen As New Pen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 5)
+        Dim fill As Brush = GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty)
+        Dim rndrPen As New Pen(fill, 5)
+        fill.Dispose()
         rndrPen.DashCap = Drawing2D.DashCap.Round
         rndrPen.DashPattern = {3.0F, 0.5F}
         ' Two 1.75 unit strands with a 1.5 unit gap, dashed 15 on and 2.5 off.
