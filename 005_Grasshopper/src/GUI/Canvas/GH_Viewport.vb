@@ -204,7 +204,7 @@ Namespace Grasshopper.GUI.Canvas
       Set(value As Single)
         If (Not value.Equals(Me.Zoom)) Then
           If (adjustTarget) Then
-            Dim mp As PointF = Me.MidPoint
+            Dim mp As PointF = Me.ControlMidPoint
             Dim t As New Rhino.Geometry.Vector3d(Tx - mp.X, Ty - mp.Y, 0)
             t *= (value / _zoom)
 
