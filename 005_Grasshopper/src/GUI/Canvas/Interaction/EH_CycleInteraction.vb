@@ -28,7 +28,7 @@ Public Class EH_CycleInteraction
     MyBase.New(iParent, New EH_CanvasMouseEvent, True)
     m_ActiveDefinition = ActiveDefinition
     m_Definitions = DefinitionServer.Definitions
-    ' The list is captured at construction, and m_DefIndex always indexes into it.
+    ' The list is captured at construction, and m_DefIndex indexes into it when it is in range.
     m_DefIndex = m_Definitions.IndexOf(m_ActiveDefinition)
   End Sub
 #End Region
@@ -51,7 +51,7 @@ Public Class EH_CycleInteraction
       Case Keys.Control, Keys.ControlKey
         ' The active definition only changes when Control is released and a different definition
         ' is highlighted.
-        If Not m_ActiveDefinition Is m_Definitions(m_DefIndex) Then DefinitionServer.ActiveDefinition = m_Definitions(m_DefIndex)
+        If m_DefIndex >= 0 AndAlso m_DefIndex < m_Definitions.Count AndAlso Not m_ActiveDefinition Is m_Definitions(m_DefIndex) Then DefinitionServer.ActiveDefinition = m_Definitions(m_DefIndex)
         sender.Regen()
         Return (EH_ObjectResponse.Release)
       Case Else
@@ -110,6 +110,7 @@ Public Class EH_CycleInteraction
       If x > m_Owner.Viewport.Width - 180 Then x = 32 : y = pBounds.Bottom + 32
 
     Next i
+    sFormat.Dispose()
     m_Owner.Regen_Finalize()
   End Sub
 #End Region
