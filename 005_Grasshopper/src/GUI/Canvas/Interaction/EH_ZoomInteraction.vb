@@ -53,7 +53,7 @@ Public Class EH_ZoomInteraction
       Y = RefArea.Bottom - 5
       Cursor.Position = New Point(X, Y)
 
-    ElseIf (Y >= RefArea.Bottom) Then
+    ElseIf (Y >= RefArea.Bottom - 1) Then
       m_wrapped = True
       m_ZoomLevel -= RefArea.Height - 5
       Y = RefArea.Top + 5
