@@ -37,6 +37,7 @@ Partial Public Class GH_ColourPicker
     Private m_bDragPivot As Boolean
     Private m_bDragGrip As Boolean
     Private m_bDragAlpha As Boolean
+    Private m_bSampleOriginal As Boolean
 #End Region
 
     Private Sub GH_ColourPicker_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -827,12 +828,14 @@ Partial Public Class GH_ColourPicker
 
         ' The checker only shows through when the colour is partly transparent.
         If m_Alpha < 255 Then
-            Dim pBrush As New TextureBrush(My.Resources.Res_GUI.Alpha_Background_20x20, WrapMode.Tile)
+            Dim bmpAlpha As Bitmap = My.Resources.Res_GUI.Alpha_Background_20x20
+            Dim pBrush As New TextureBrush(bmpAlpha, WrapMode.Tile)
             ' This anchors the checker tiles to the field's corner, so the pattern moves with the
             ' field as Wt changes.
             pBrush.TranslateTransform(rec.X, rec.Y)
             e.Graphics.FillRectangle(pBrush, rec)
             pBrush.Dispose()
+            bmpAlpha.Dispose()
         End If
 
 
@@ -1169,7 +1172,7 @@ Partial Public Class GH_ColourPicker
 
                 '  Sample original color
                 If OriginalColourField.Contains(e.Location) Then
-                    m_bDragGrip = True
+                    m_bSampleOriginal = True
                     ' False restores the original colour without replacing it, so the original
                     ' swatch stays the same.
                     SetColour(m_Original, False)
@@ -1240,9 +1243,9 @@ Partial Public Class GH_ColourPicker
     Private Sub GH_ColourPicker_MouseUp(sender As Object, e As MouseEventArgs) Handles Me.MouseUp
         ' A drag raises a single semipermanent event on release, after any number of dynamic
         ' events during the drag.
-        If (m_bDragAlpha Or m_bDragGrip Or m_bDragPivot) Then OnColourChanged(GH_ColourPickerEventType.semipermanent)
+        If (m_bDragAlpha Or m_bDragGrip Or m_bDragPivot Or m_bSampleOriginal) Then OnColourChanged(GH_ColourPickerEventType.semipermanent)
 
-        m_bDragPivot = False : m_bDragGrip = False : m_bDragAlpha = False
+        m_bDragPivot = False : m_bDragGrip = False : m_bDragAlpha = False : m_bSampleOriginal = False
     End Sub
 #End Region
 
