@@ -55,8 +55,10 @@ Public Class EH_ArrowControl
 
     Dim pen As New Pen(Me.ForeColor, 3.0F)
     pen.StartCap = LineCap.Custom : pen.EndCap = LineCap.Custom
-    pen.CustomEndCap = ArrowLineCap()
-    pen.CustomStartCap = ArrowLineCap()
+    Using cap As CustomLineCap = ArrowLineCap()
+      pen.CustomEndCap = cap
+      pen.CustomStartCap = cap
+    End Using
 
     e.Graphics.SmoothingMode = SmoothingMode.HighQuality
 
