@@ -43,12 +43,14 @@ Public NotInheritable Class EH_Banner
     Me.BackgroundImage = IMG
     Me.Width = IMG_BG.Width
     Me.Height = IMG_BG.Height
+    G.Dispose()
+    IMG_BG.Dispose()
     ' AutoHide is read only here. Changing it after Load does not start or stop the timer.
     If (m_AutoHide) Then tmrHide.Enabled = True
   End Sub
 
   Private Sub DrawBackground(ByVal G As Drawing.Graphics, ByVal img_bg As Drawing.Bitmap)
-    G.DrawImage(My.Resources.GrasshopperBannerImage_Palette, 0, 0, img_bg.Width, img_bg.Height)
+    G.DrawImage(img_bg, 0, 0, img_bg.Width, img_bg.Height)
   End Sub
 
   Private Sub DrawTitleText(ByVal g As Drawing.Graphics)
@@ -73,11 +75,13 @@ Public NotInheritable Class EH_Banner
     Dim b As Drawing.Brush = New Drawing.SolidBrush(Drawing.Color.FromArgb(200, Drawing.Color.White))
     gx.DrawString("Grasshopper", font, b, rc, sf)
     b.Dispose()
+    gx.Dispose()
     font.Dispose()
     sf.Dispose()
 
     ' Right-aligned, 10 px in from the right edge, at the top.
     g.DrawImage(bmp_text, Me.ClientRectangle.Right - (bmp_text.Width + 10), 0, bmp_text.Width, bmp_text.Height)
+    bmp_text.Dispose()
   End Sub
 
   Private Sub DrawVersionText(ByVal g As Drawing.Graphics)
