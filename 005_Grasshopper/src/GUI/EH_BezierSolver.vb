@@ -19,7 +19,8 @@ Public Class EH_BezierSolver
         Return Interpolate(Q1, Q2, t)
     End Function
     ''' <summary>
-    ''' The last segment Q1-&gt;Q2 points along the curve at t. It is scaled to unit length here.
+    ''' The last segment Q1-&gt;Q2 points along the curve at t. It is scaled to unit length here,
+    ''' or returned as zero when it has no length.
     ''' </summary>
     Public Shared Function TangentAt(ByRef P0 As PointF, ByRef P1 As PointF, ByRef P2 As PointF, ByRef P3 As PointF, t As Single) As SizeF
         Dim L1 As PointF = Interpolate(P0, P1, t)
@@ -32,6 +33,7 @@ Public Class EH_BezierSolver
         dx = Q2.X - Q1.X
         dy = Q2.Y - Q1.Y
         le = dx * dx + dy * dy
+        If le = 0 Then Return SizeF.Empty
         f = Convert.ToSingle(Math.Sqrt(le))
         f = 1 / f
         dx *= f
