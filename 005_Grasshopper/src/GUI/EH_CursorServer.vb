@@ -19,6 +19,10 @@ Namespace Grasshopper.GUI
         ''' </summary>
         Protected m_Cursors As SortedDictionary(Of String, String)
         Private Declare Function LoadCursorFromFile Lib "user32.dll" (ByVal lpFileName As String) As IntPtr
+        ''' <summary>
+        ''' Maps cursor file paths to the HCURSOR loaded from them, so each file is loaded once.
+        ''' </summary>
+        Private m_Handles As New Dictionary(Of String, IntPtr)
 #End Region
 #Region "Constructor"
         Public Sub New()
@@ -90,7 +94,7 @@ Namespace Grasshopper.GUI
         End Function
 
         ''' <summary>
-        ''' Loads a new Cursor from the file on every call. An unknown name, a Nothing name or a
+        ''' Loads the cursor file once and wraps its handle in a new Cursor on every call. An unknown name, a Nothing name or a
         ''' load failure gives the default cursor.
         ''' </summary>
         Default Public ReadOnly Property Cursor(ByVal iName As String) As Cursor
@@ -99,8 +103,14 @@ Namespace Grasshopper.GUI
                     iName = iName.ToUpper()
                     If m_Cursors.ContainsKey(iName) = False Then Return Cursors.Default
 
-                    'We could do some optimization here by saving the HCURSOR instances.
-                    Dim newCursor As Cursor = New Cursor(LoadCursorFromFile(m_Cursors(iName)))
+                    'The HCURSOR instances are saved per file path and reused.
+                    Dim fileName As String = m_Cursors(iName)
+                    Dim handle As IntPtr
+                    If m_Handles.TryGetValue(fileName, handle) = False Then
+                        handle = LoadCursorFromFile(fileName)
+                        If handle <> IntPtr.Zero Then m_Handles.Add(fileName, handle)
+                    End If
+                    Dim newCursor As Cursor = New Cursor(handle)
 
                     Return newCursor
                 Catch ex As Exception
