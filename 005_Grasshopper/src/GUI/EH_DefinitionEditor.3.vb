@@ -62,6 +62,10 @@ Namespace Grasshopper.GUI
                 'Disconnect events so that we no longer spot activedefinition changes
                 RemoveHandler Plugin.EH_InstanceServer.DefinitionServer.NewActiveDefinition, AddressOf Me.NewActiveDefinition
                 RemoveHandler Plugin.EH_InstanceServer.DefinitionServer.DefinitionListChanged, AddressOf Me.DefinitionListChanged
+                If (m_last_used_def IsNot Nothing) Then
+                    RemoveHandler m_last_used_def.ModifiedChanged, AddressOf DefinitionModifiedChanged
+                    m_last_used_def = Nothing
+                End If
             Else
                 e.Cancel = True
                 Me.Hide()
