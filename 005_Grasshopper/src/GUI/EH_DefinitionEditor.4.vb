@@ -43,6 +43,8 @@ Namespace Grasshopper.GUI
       If (bmp Is Nothing) Then Return
       If (bmp.Count = 0) Then Return
 
+      Try
+
       ' A single tile is saved to the chosen path as is. Multiple tiles go into the same folder as
       ' "name (XxY).ext", so out\map.png with tile 2,3 becomes out\map (2x3).png.
       If (bmp.Count = 1) Then
@@ -58,6 +60,11 @@ Namespace Grasshopper.GUI
           bmp(i).image.Save(buf)
         Next
       End If
+      Finally
+        For Each tile As EH_Canvas.EH_ImageTile In bmp
+          If tile.image IsNot Nothing Then tile.image.Dispose()
+        Next
+      End Try
 
     End Sub
 
@@ -177,7 +184,7 @@ Namespace Grasshopper.GUI
           Select Case (MsgBox(String.Format("The definition {0} has been modified.", EH_InstanceServer.DefinitionServer.ActiveDefinition.FileNameProxy) & lf & "Do you want to save the changes?", MsgBoxStyle.OkCancel Or MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.Question, "Grasshopper"))
             Case MsgBoxResult.Yes
               Dim dRIO As New EH_DefinitionIOWrapper(True)
-              dRIO.SaveToFile()
+              If Not (dRIO.SaveToFile()) Then Return
             Case MsgBoxResult.No
             Case MsgBoxResult.Cancel
               Return
