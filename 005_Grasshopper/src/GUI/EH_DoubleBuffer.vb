@@ -28,7 +28,7 @@ Public NotInheritable Class EH_DoubleBuffer
     Public Shared Function Create(ByVal sender As System.Windows.Forms.Control, ByRef pGraphics As BufferedGraphics, ByRef pBuffer As BufferedGraphicsContext, ByVal Region As Rectangle) As EH_DoubleBufferResult
 
         'Make sure there is no graphics buffer defined.
-        If (Not pGraphics Is Nothing) Then pGraphics = Nothing
+        If (Not pGraphics Is Nothing) Then pGraphics.Dispose() : pGraphics = Nothing
 
         'Make sure the supplied region is actually possible to draw in.
         If (Region.Height < 2) Then Return EH_DoubleBufferResult.InvalidClientArea
