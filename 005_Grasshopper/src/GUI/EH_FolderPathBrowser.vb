@@ -142,7 +142,7 @@ Partial Public Class EH_FolderPathBrowser
 
     Private Function BrowseForFolder() As DialogResult
 
-        Dim BD As New FolderBrowserDialog()
+        Using BD As New FolderBrowserDialog()
         BD.Description = m_BrowseText
         BD.ShowNewFolderButton = True
         ' Seeds the dialog with the current text so it opens there. Assigning Path on OK
@@ -153,6 +153,7 @@ Partial Public Class EH_FolderPathBrowser
             Me.Path = BD.SelectedPath
             Return DialogResult.OK
         End If
+        End Using
         ' Every non-OK result, not only Cancel, is reported as Cancel.
         Return DialogResult.Cancel
     End Function
@@ -161,7 +162,7 @@ Partial Public Class EH_FolderPathBrowser
         ' An existing file is picked with an Open dialog, a new or overwritten one with a Save
         ' dialog. The filter must use dialog syntax such as "Text files|*.txt".
         If RequireExisting Then
-            Dim OD As New OpenFileDialog()
+            Using OD As New OpenFileDialog()
             OD.Title = m_BrowseText
             OD.FileName = Me.Path
             OD.Filter = m_Filter
@@ -170,8 +171,9 @@ Partial Public Class EH_FolderPathBrowser
                 Me.Path = OD.FileName
                 Return DialogResult.OK
             End If
+            End Using
         Else
-            Dim SD As New SaveFileDialog()
+            Using SD As New SaveFileDialog()
             SD.Title = m_BrowseText
             SD.FileName = Me.Path
             SD.Filter = m_Filter
@@ -180,6 +182,7 @@ Partial Public Class EH_FolderPathBrowser
                 Me.Path = SD.FileName
                 Return DialogResult.OK
             End If
+            End Using
         End If
         Return DialogResult.Cancel
     End Function
