@@ -134,13 +134,13 @@ Namespace Grasshopper.GUI
       Return Color.FromArgb(col.A, ir, ig, ib)
     End Function
     ''' <summary>
-    ''' Paints top over bottom, using top's alpha as the weight, and alpha itself is blended the
-    ''' same way. CInt widens the bytes so negative differences survive. Example: opaque white under
+    ''' Paints top over bottom, using top's alpha as the weight. Alpha is top's alpha plus bottom's
+    ''' alpha scaled by 1 - weight. CInt widens the bytes so negative differences survive. Example: opaque white under
     ''' black with alpha 128 gives a weight of 128/255, red 255 - 128 = 127 and alpha 255.
     ''' </summary>
     Shared Function Colour_Blend(ByVal bottom As Color, ByVal top As Color) As Color
       Dim wt As Double = top.A / 255.0
-      Dim ia As Integer = System.Convert.ToInt32(bottom.A + wt * (CInt(top.A) - CInt(bottom.A)))
+      Dim ia As Integer = System.Convert.ToInt32(top.A + bottom.A * (1.0 - wt))
       Dim ir As Integer = System.Convert.ToInt32(bottom.R + wt * (CInt(top.R) - CInt(bottom.R)))
       Dim ig As Integer = System.Convert.ToInt32(bottom.G + wt * (CInt(top.G) - CInt(bottom.G)))
       Dim ib As Integer = System.Convert.ToInt32(bottom.B + wt * (CInt(top.B) - CInt(bottom.B)))
@@ -335,6 +335,7 @@ Namespace Grasshopper.GUI
       Dim s As New StringFormat()
       Dim p As New GraphicsPath()
       p.AddString(text, font.FontFamily, font.Style, font.Size, New PointF(0.0F, 0.0F), s)
+      s.Dispose()
       ' The shared identity matrix leaves the outline in place while curves are flattened into
       ' line segments with a 0.1 tolerance. It must never be modified, since every call uses it.
       p.Flatten(null_matrix, 0.1F)
@@ -352,6 +353,7 @@ Namespace Grasshopper.GUI
       ' width and height to fill box.
       M = New Matrix(D, points.ToArray())
       p.Transform(M)
+      M.Dispose()
       Return p
     End Function
 #End Region
@@ -414,6 +416,7 @@ Namespace Grasshopper.GUI
       P.Dispose()
       B_Back.Dispose()
       B_Font.Dispose()
+      s.Dispose()
     End Sub
 #End Region
 
@@ -442,7 +445,9 @@ Namespace Grasshopper.GUI
       ' Elements(0) is the horizontal scale of the world transform, and dividing by it keeps the
       ' icon at its pixel size on screen. Example: at zoom 2, a 24-pixel icon is drawn 12 units
       ' wide, which shows as 24 pixels. The height uses the same factor.
-      s = 1.0F / G.Transform.Elements(0)
+      Using xform As Matrix = G.Transform
+        s = 1.0F / xform.Elements(0)
+      End Using
       w *= s
       H *= s
       x = cx - 0.5F * w
