@@ -130,6 +130,7 @@ Public Class EH_HiResExportForm
         Dim height As Int32 = image.Height
         ' Centres the icon, e.g. a 40x30 image in a 66x45 panel is drawn at (13, 8).
         g.DrawImage(image, CInt(rec.X + 0.5 * rec.Width - 0.5 * width), CInt(rec.Y + 0.5 * rec.Height - 0.5 * height), width, height)
+        image.Dispose()
         If (selected) Then
             ' DrawRectangle covers Width+1 by Height+1 pixels, so this shrink keeps the right and
             ' bottom edges inside the panel.
@@ -141,9 +142,11 @@ Public Class EH_HiResExportForm
 
     Private Sub pnlColor_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles pnlColor.Paint
         ' The tiled backdrop shows through a partly transparent colour, so its alpha can be seen.
-        Dim tbrush As New TextureBrush(My.Resources.Alpha_Background, Drawing2D.WrapMode.Tile)
+        Dim tbg As Drawing.Bitmap = My.Resources.Alpha_Background
+        Dim tbrush As New TextureBrush(tbg, Drawing2D.WrapMode.Tile)
         e.Graphics.FillRectangle(tbrush, pnlColor.ClientRectangle)
         tbrush.Dispose()
+        tbg.Dispose()
         Dim brush As New SolidBrush(m_colour)
         e.Graphics.FillRectangle(brush, pnlColor.ClientRectangle)
         brush.Dispose()
