@@ -17,6 +17,8 @@ Public Class EH_ImageSamplerSettingsDialog
 
 	Private m_sampler As EH_ImageSampler
 	Private m_image As Bitmap
+	' True when m_image was loaded by this dialog rather than taken from the sampler.
+	Private m_image_owned As Boolean = False
 	Private m_x_dom As EH_Interval
 	Private m_y_dom As EH_Interval
 	Private m_backup As GH_Archive
@@ -56,6 +58,7 @@ Public Class EH_ImageSamplerSettingsDialog
 		End Get
 		Set(ByVal value As EH_ImageSampler)
 			m_sampler = value
+			m_image_owned = False
 
 			If (m_sampler Is Nothing) Then
 				m_image = Nothing
@@ -146,9 +149,11 @@ Public Class EH_ImageSamplerSettingsDialog
 
 	Private Sub DrawBackGround(ByVal e As System.Windows.Forms.PaintEventArgs)
 
-		Dim AlphaBrush As New TextureBrush(My.Resources.Alpha_Background, WrapMode.Tile)
+		Dim AlphaImage As Image = My.Resources.Alpha_Background
+		Dim AlphaBrush As New TextureBrush(AlphaImage, WrapMode.Tile)
 		e.Graphics.FillRectangle(AlphaBrush, e.ClipRectangle)
 		AlphaBrush.Dispose()
+		AlphaImage.Dispose()
 
 	End Sub
 
@@ -268,14 +273,17 @@ Public Class EH_ImageSamplerSettingsDialog
 
 		' Cleared first, so a missing or unreadable file leaves no image. Load errors from Bitmap
 		' are swallowed.
+		If (m_image_owned AndAlso m_image IsNot Nothing) Then m_image.Dispose()
+		m_image_owned = False
 		m_image = Nothing
 		If (System.IO.File.Exists(nPath) = True) Then
 			Try
 				m_image = New Bitmap(nPath)
+				m_image_owned = True
 			Catch ex As Exception
 			End Try
-			Me.pnlImage.Refresh()
 		End If
+		Me.pnlImage.Refresh()
 
 	End Sub
 
@@ -285,10 +293,10 @@ Public Class EH_ImageSamplerSettingsDialog
 
 	Public Sub ApplySettings()
 
-		' Set before the null check, so ReventSettings treats any call as an apply.
-		b_applied = True
-
+		' Set after the null check, so ReventSettings restores only when a sampler was changed.
 		If (m_sampler Is Nothing) Then Return
+
+		b_applied = True
 
 		' Apply general settings.
 		m_sampler.Interpolate = chkInterpolate.Checked
