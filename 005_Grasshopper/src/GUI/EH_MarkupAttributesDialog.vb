@@ -74,6 +74,7 @@ Public Class EH_MarkupAttributesDialog
         ' and Height=15 give 27.
         e.Graphics.DrawLine(DrawPen, e.Bounds.X, e.Bounds.Y + e.Bounds.Height \ 2, _
                             e.Bounds.Right, e.Bounds.Y + e.Bounds.Height \ 2)
+        DrawPen.Dispose()
         e.DrawFocusRectangle()
     End Sub
 
@@ -176,7 +177,14 @@ Public Class EH_MarkupAttributesDialog
         AddHandler picker.ColourChanged, AddressOf ColourPicker_ColourChanged
         ' The picker is hosted in a drop-down shown at the cursor, so it closes like a menu.
         Call EH_DefinitionObject.Menu_AppendGenericCustomItem(slide, picker, Nothing, True, 300, True)
+        AddHandler slide.Closed, AddressOf ColourDropDown_Closed
         slide.Show(Cursor.Position)
+    End Sub
+
+    Private Sub ColourDropDown_Closed(ByVal sender As Object, ByVal e As ToolStripDropDownClosedEventArgs)
+        Dim slide As ToolStripDropDown = DirectCast(sender, ToolStripDropDown)
+        RemoveHandler slide.Closed, AddressOf ColourDropDown_Closed
+        slide.Dispose()
     End Sub
 
     Private Sub ColourPicker_ColourChanged(ByVal sender As GUI.Colours.EH_ColourPicker, ByVal e As GUI.Colours.EH_ColourPickerEventArgs)
