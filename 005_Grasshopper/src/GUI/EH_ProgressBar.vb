@@ -135,6 +135,12 @@ Public Class EH_ProgressBar
         ' filled part.
         e.Graphics.ResetClip()
 
+        bg.Dispose()
+        br.Dispose()
+        BL.Dispose()
+        BF.Dispose()
+        HL.Dispose()
+
     End Sub
 
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
