@@ -237,7 +237,18 @@ Public Class EH_RemoteCanvasDockBar
     If Not Active Then Return
 
     Me.pnlControls.SuspendLayout()
+    Dim iOldControls(Me.pnlControls.Controls.Count - 1) As Windows.Forms.Control
+    Me.pnlControls.Controls.CopyTo(iOldControls, 0)
     Me.pnlControls.Controls.Clear()
+    For Each iOldControl As Windows.Forms.Control In iOldControls
+      If TypeOf (iOldControl) Is EH_RemoteSwitchControl Then
+        CType(iOldControl, EH_RemoteSwitchControl).UnregisterTarget()
+        iOldControl.Dispose()
+      ElseIf TypeOf (iOldControl) Is EH_RemoteSliderControl Then
+        CType(iOldControl, EH_RemoteSliderControl).UnregisterTarget()
+        iOldControl.Dispose()
+      End If
+    Next
     If source Is Nothing Then
       ' With no definition, the whole toolbar is disabled, not just the buttons covered by
       ' EnableToolbar.
