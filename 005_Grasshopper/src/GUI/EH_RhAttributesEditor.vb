@@ -196,8 +196,13 @@ Namespace Grasshopper.GUI
       AddHandler color_picker.ColourChanged, AddressOf ColourPicker_ColourChanged
 
       Grasshopper.Kernel.EH_DefinitionObject.Menu_AppendGenericCustomItem(picker_box, color_picker, Nothing, True, 300, True)
+      AddHandler picker_box.Closed, AddressOf PickerBox_Closed
       picker_box.Show(System.Windows.Forms.Cursor.Position)
 
+    End Sub
+    Private Sub PickerBox_Closed(ByVal sender As Object, ByVal e As ToolStripDropDownClosedEventArgs)
+      Dim box As ToolStripDropDown = CType(sender, ToolStripDropDown)
+      Me.BeginInvoke(New MethodInvoker(AddressOf box.Dispose))
     End Sub
     Private Sub ColourPicker_ColourChanged(ByVal sender As Colours.EH_ColourPicker, ByVal e As Colours.EH_ColourPickerEventArgs)
       m_color_override = e.NewColour
@@ -212,6 +217,7 @@ Namespace Grasshopper.GUI
       End If
 
       e.Graphics.FillRectangle(w, Me.pnlColour.ClientRectangle)
+      w.Dispose()
       EH_GraphicsUtil.RectangleShadow(e.Graphics, Me.pnlPicker.ClientRectangle, 5, 50)
 
     End Sub
