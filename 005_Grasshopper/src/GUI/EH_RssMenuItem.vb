@@ -96,6 +96,7 @@ Namespace Grasshopper.GUI
       g.DrawString(text, sfont, sbrush, rec, fmt)
       sfont.Dispose()
       sbrush.Dispose()
+      fmt.Dispose()
     End Sub
     Protected Sub RenderText(ByVal g As Graphics, ByVal rec As Rectangle)
       Dim sbrush As New SolidBrush(ForeColor)
@@ -105,6 +106,7 @@ Namespace Grasshopper.GUI
       fmt.Trimming = StringTrimming.EllipsisCharacter
       g.DrawString(m_text, Font, sbrush, rec, fmt)
       sbrush.Dispose()
+      fmt.Dispose()
     End Sub
 
     Private Sub EH_RssMenuItem_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.MouseEnter
