@@ -105,7 +105,7 @@ Namespace Grasshopper.GUI.EtoControls
         item.Size = ItemSize
         ' A cell that would cross the right edge starts a new row. An item at X 0 stays on its row
         ' even when wider than the panel.
-        If location.X + baseSize.Width > clientArea.Width Then
+        If location.X > 0 AndAlso location.X + baseSize.Width > clientArea.Width Then
           location.X = 0 : location.Y += baseSize.Height
         End If
         layout.Move(item, location + padLocation)
@@ -119,8 +119,8 @@ Namespace Grasshopper.GUI.EtoControls
 
     Protected Overrides Sub OnSizeChanged(e As EventArgs)
       MyBase.OnSizeChanged(e)
-      ' CInt rounds, so 250 / 80 = 3.125 gives 3 columns.
-      Dim newWidth = CInt(Width / (ItemSize.Width + ItemPadding.Horizontal))
+      ' Integer division truncates, so 250 / 80 = 3.125 gives 3 columns.
+      Dim newWidth = Width \ (ItemSize.Width + ItemPadding.Horizontal)
       If Not lastWidth.HasValue OrElse lastWidth.Value <> newWidth Then
         If Not lastWidth.HasValue Then
           lastWidth = newWidth
