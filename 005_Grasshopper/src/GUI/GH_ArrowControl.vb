@@ -39,8 +39,10 @@ Partial Public Class GH_ArrowControl
     Dim pn As New System.Drawing.Pen(ForeColor, 3.0F)
     pn.StartCap = Drawing2D.LineCap.Custom
     pn.EndCap = Drawing2D.LineCap.Custom
-    pn.CustomEndCap = ArrowLineCap()
-    pn.CustomStartCap = ArrowLineCap()
+    Dim cap As Drawing2D.CustomLineCap = ArrowLineCap()
+    pn.CustomEndCap = cap
+    pn.CustomStartCap = cap
+    cap.Dispose()
 
     e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
 
