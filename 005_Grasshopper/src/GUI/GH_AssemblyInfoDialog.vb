@@ -191,6 +191,7 @@ Public Class GH_AssemblyInfoDialog
       If String.IsNullOrWhiteSpace(_Assembly.Location) Then Exit Sub
 
       Dim loadMenu As ToolStripDropDownMenu = New ToolStripDropDownMenu()
+      AddHandler loadMenu.Closed, Sub(s, a) Me.BeginInvoke(New MethodInvoker(AddressOf loadMenu.Dispose))
 
       'Get the name of the assembly file
       Dim paName As String = IO.Path.GetFileNameWithoutExtension(_Assembly.Location)
