@@ -290,6 +290,7 @@ Public Class GH_AsynchFileData : Implements IDisposable
       If newState <> oldState Then
         _fileState = newState
         ' Clearing the image makes EnsureThumbnail harvest a thumbnail of the changed file.
+        DisposeThumbnail()
         _fileImage = Nothing
 
         EnsureThumbnail()
