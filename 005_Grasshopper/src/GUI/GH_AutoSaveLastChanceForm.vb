@@ -12,6 +12,7 @@ Public Class GH_AutoSaveLastChanceForm
     GH_WindowsControlUtil.FixTextRenderingDefault(Me.Controls)
 
     Me.EnableSolver.Checked = GH_Document.EnableSolutions
+    Me.EnableSolver.Image = If(Me.EnableSolver.Checked, My.Resources.Res_GUI.Unlocked_20x20, My.Resources.Res_GUI.Locked_20x20)
     AddHandler GH_Document.EnableSolutionsChanged, AddressOf EnableSolutionsChanged
   End Sub
 
