@@ -66,6 +66,7 @@ Public Class GH_ComponentInfoForm
             backgroundGfx.CopyFromScreen(markerTarget.X, markerTarget.Y, 0, 0, markerTarget.Size)
             ' The explicit size draws the marker 1:1, whatever resolution the bitmap carries.
             backgroundGfx.DrawImage(markerSource, 0, 0, markerTarget.Width, markerTarget.Height)
+            backgroundGfx.Dispose()
             BackgroundImage = backgroundBmp
             m_dimensions = markerTarget
             TopMost = True
