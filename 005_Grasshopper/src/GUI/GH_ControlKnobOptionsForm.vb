@@ -111,13 +111,13 @@ Public Class GH_ControlKnobOptionsForm
       MinimumScroller.BackColor = SystemColors.Control
       MaximumScroller.BackColor = SystemColors.Control
 
+      ValueScroller.MinimumValue = MinimumScroller.Value
+      ValueScroller.MaximumValue = MaximumScroller.Value
+
       Dim x As Decimal = m_cacheVal
       x = Math.Max(x, MinimumValue)
       x = Math.Min(x, MaximumValue)
       ValueScroller.Value = x
-
-      ValueScroller.MinimumValue = MinimumScroller.Value
-      ValueScroller.MaximumValue = MaximumScroller.Value
 
     Else
 
