@@ -67,10 +67,10 @@ Namespace Grasshopper.GUI
 
       Public ReadOnly Property IsValid As Boolean
         Get
-          If Lower = Decimal.MinValue Then Return True
-          If Upper = Decimal.MinValue Then Return True
-          If Value = Decimal.MinValue Then Return True
-          Return False
+          If Lower = Decimal.MinValue Then Return False
+          If Upper = Decimal.MinValue Then Return False
+          If Value = Decimal.MinValue Then Return False
+          Return True
         End Get
       End Property
 
