@@ -40,6 +40,8 @@ Public Class GH_DeveloperSettings
       End If
     Next
 
+    ' Child index 0 holds the bottom row, so reverse to store rows in screen order.
+    lstFolder.Reverse()
     Folders.CustomAssemblyFolders = lstFolder
 
   End Sub
