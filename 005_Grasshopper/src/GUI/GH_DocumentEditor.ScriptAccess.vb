@@ -247,8 +247,8 @@ Partial Public Class GH_DocumentEditor
                 Dim originalFileName = String.Format("{0}\{1}{2}", Path.GetDirectoryName(autosaveFile), Path.GetFileNameWithoutExtension(filename), Path.GetExtension(autosaveFile))
 
                 'the user may not want to keep the recovery file - delete it
-                FileSystem.RenameFile(autosaveFile, originalFileName)
-                FileSystem.DeleteFile(autosaveFile, UIOption.OnlyErrorDialogs, RecycleOption.SendToRecycleBin)
+                FileSystem.RenameFile(autosaveFile, Path.GetFileName(originalFileName))
+                FileSystem.DeleteFile(originalFileName, UIOption.OnlyErrorDialogs, RecycleOption.SendToRecycleBin)
 
               Case GH_FileRecoveryAction.OpenRecoveryFile
                 Dim io = New GH_DocumentIO
