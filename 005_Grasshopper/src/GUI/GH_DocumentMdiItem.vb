@@ -139,7 +139,9 @@ Public Class GH_DocumentMdiItem
       'Draw document name below
       If String.IsNullOrEmpty(m_document.DisplayName) = False Then
         Dim name_rec As New Rectangle(0, Me.Height - Global_Proc.UiAdjust(20), Me.Width, Global_Proc.UiAdjust(20))
-        e.Graphics.DrawString(m_document.DisplayName, Me.Font, New SolidBrush(Me.ForeColor), name_rec, GH_TextRenderingConstants.CenterCenter)
+        Using name_brush As New SolidBrush(Me.ForeColor)
+          e.Graphics.DrawString(m_document.DisplayName, Me.Font, name_brush, name_rec, GH_TextRenderingConstants.CenterCenter)
+        End Using
       End If
 
       'Draw close button
