@@ -84,7 +84,7 @@ Public Class GH_DocumentPropertiesEditor
         ' The revision's date is fixed here, before the editor opens, and it is only stored if the
         ' editor returns OK.
         Dim rev As New GH_Revision()
-        Dim rev_ed As New GH_RevisionEditor
+        Using rev_ed As New GH_RevisionEditor
 
         rev_ed.lblDate.Text = String.Format("Date: {0} {1}", rev.Date.ToLongDateString, rev.Date.ToShortTimeString)
         rev_ed.txtRevision.Text = "<Enter revision information here…>"
@@ -96,6 +96,7 @@ Public Class GH_DocumentPropertiesEditor
             m_ActiveProperties.Revisions.Add(rev)
             ReloadRevisionList()
         End If
+        End Using
     End Sub
 
     Private Sub btnOK_Click(sender As Object, e As EventArgs) Handles btnOK.Click
