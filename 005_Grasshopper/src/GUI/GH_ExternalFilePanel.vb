@@ -274,7 +274,7 @@ Namespace Grasshopper.GUI
       If RegionLoad.Contains(e.Location) Then
         RaiseEvent FileLoadClicked()
       ElseIf RegionDelete.Contains(e.Location) Then
-        RaiseEvent FileDeleteClicked()
+        If Not m_readonly Then RaiseEvent FileDeleteClicked()
       ElseIf RegionIcon.Contains(e.Location) Then
         Try
           ' /select opens the folder with the file selected. If that start fails, the containing
