@@ -146,7 +146,7 @@ Namespace Grasshopper.GUI
     End Sub
 
     Private Function BrowseForFolder() As System.Windows.Forms.DialogResult
-      Dim Browser As New FolderBrowserDialog
+      Using Browser As New FolderBrowserDialog
       Browser.Description = m_browseText
       Browser.ShowNewFolderButton = True
 
@@ -167,6 +167,7 @@ Namespace Grasshopper.GUI
       Else
         Return System.Windows.Forms.DialogResult.Cancel
       End If
+      End Using
     End Function
     Private Function BrowseForFile() As System.Windows.Forms.DialogResult
       ' An open dialog only accepts existing files. A save dialog also allows a new name.
