@@ -100,6 +100,8 @@ Public Class GH_FontControl
     ' With nothing overridable the link is removed, so the label shows as plain text.
     If (Me.AllowFamilyOverride = False) AndAlso (Me.AllowSizeOverride = False) AndAlso (Me.AllowStyleOverride = False) Then
       Me.FontLabel.Links.Clear()
+    ElseIf Me.FontLabel.Links.Count = 0 Then
+      Me.FontLabel.LinkArea = New LinkArea(0, -1)
     End If
   End Sub
 
@@ -162,6 +164,7 @@ Public Class GH_FontControl
       ' rebuilds the label.
       Me.Font = picker.SelectedFont
     End If
+    dialog.Dispose()
 
 
   End Sub
