@@ -122,7 +122,7 @@ Namespace Grasshopper.GUI
       Return ShowFontPickerWindow(font, Nothing)
     End Function
     Public Shared Function ShowFontPickerWindow(font As Drawing.Font, parent As Form) As Drawing.Font
-      Dim wnd As Form = CreateFontPickerWindow(font)
+      Using wnd As Form = CreateFontPickerWindow(font)
       If parent Is Nothing Then
         GH_WindowsFormUtil.CenterFormOnCursor(wnd, True)
       Else
@@ -136,6 +136,7 @@ Namespace Grasshopper.GUI
       Else
         Return Nothing
       End If
+      End Using
     End Function
     Public Shared Function CreateFontPickerWindow(defaultFont As Drawing.Font) As Form
       Dim frm = New Form With {
