@@ -96,6 +96,7 @@ Namespace Grasshopper.GUI
     Private m_boxes As List(Of Rectangle)
     Private m_total As Integer = 10
     Private m_offset As Integer = 0
+    Private m_centre As Double = 0.0
 
     Private Sub EnsurePangrams()
       If (m_pangrams Is Nothing) Then
@@ -264,6 +265,7 @@ Namespace Grasshopper.GUI
 #Region " Events "
 
     Public Sub New()
+      m_centre = 0.5 * (Me.ClientRectangle.Left + Me.ClientRectangle.Right)
       Me.Height = Global_Proc.UiAdjust(100)
     End Sub
 
@@ -287,9 +289,10 @@ Namespace Grasshopper.GUI
 
     Private Shadows Sub GH_FontScroller_SizeChanged(ByVal sender As Object, ByVal e As EventArgs) Handles Me.SizeChanged
       ' Read before LayoutPangrams changes m_total, then reapplied against the new total.
-      Dim b As Double = Me.NormalisedOffset
+      Dim b As Double = (m_centre + m_offset) / m_total
       LayoutPangrams()
       Me.NormalisedOffset = b
+      m_centre = 0.5 * (Me.ClientRectangle.Left + Me.ClientRectangle.Right)
       Me.Invalidate()
     End Sub
 
