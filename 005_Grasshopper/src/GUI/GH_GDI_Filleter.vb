@@ -244,6 +244,7 @@ Namespace Grasshopper.GUI
         ' False keeps each contour its own figure, so separate blobs are not linked by a
         ' connecting line.
         rPath.AddPath(lPath, False)
+        lPath.Dispose()
       Next
 
       Return rPath
