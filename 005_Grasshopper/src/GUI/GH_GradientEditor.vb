@@ -42,6 +42,11 @@ Public Class GH_GradientEditor
       ' Nothing becomes an empty gradient, so the field is never Nothing after assignment.
       If (value Is Nothing) Then value = New GH_Gradient()
 
+      If (Me.m_gradient IsNot Nothing) Then
+        RemoveHandler Me.m_gradient.GradientChanged, AddressOf Gradient_Changed
+        RemoveHandler Me.m_gradient.SelectionChanged, AddressOf Gradient_SelectionChanged
+      End If
+
       Me.m_gradient = value
       Me.m_gradient.Locked = False
 
@@ -49,8 +54,8 @@ Public Class GH_GradientEditor
       ' The grid edits the selected grip, not the gradient as a whole.
       Me.propGrip.SelectedObject = Me.m_gradient.SelectedGrip
 
-      ' Handlers are added on every assignment so that changes made through the gradient repaint
-      ' this dialog.
+      ' Handlers are moved to the gradient on every assignment so that changes made through the
+      ' gradient repaint this dialog.
       AddHandler Me.m_gradient.GradientChanged, AddressOf Gradient_Changed
       AddHandler Me.m_gradient.SelectionChanged, AddressOf Gradient_SelectionChanged
     End Set
@@ -113,6 +118,13 @@ Public Class GH_GradientEditor
 
   Private Sub propGrip_PropertyValueChanged(sender As Object, e As EventArgs)
     Me.pnlGradient.Refresh()
+  End Sub
+
+  Private Sub GH_GradientEditor_Disposed(sender As Object, e As EventArgs) Handles MyBase.Disposed
+    If (Me.m_gradient IsNot Nothing) Then
+      RemoveHandler Me.m_gradient.GradientChanged, AddressOf Gradient_Changed
+      RemoveHandler Me.m_gradient.SelectionChanged, AddressOf Gradient_SelectionChanged
+    End If
   End Sub
 
 #End Region
