@@ -341,6 +341,7 @@ Namespace Grasshopper.GUI
         brush.ScaleTransform(mz, mz)
         graphics.FillRectangle(brush, bounds)
       End Using
+      If alpha < 255 Then map.Dispose()
     End Sub
 
 
@@ -743,6 +744,7 @@ Namespace Grasshopper.GUI
       Dim icon As New Bitmap(width, height, PixelFormat.Format32bppArgb)
       Dim ig = Graphics.FromImage(icon)
       GH_GraphicsUtil.RenderColourIcon(ig, New Rectangle(0, 0, width, height), colour, 1.0F)
+      ig.Dispose()
       Return icon
     End Function
 
