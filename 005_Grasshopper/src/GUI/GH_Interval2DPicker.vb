@@ -4,6 +4,7 @@ Public Class GH_Interval2DPicker
 
   Public Event IntervalChanged(sender As GH_Interval2DPicker, int As UVInterval)
   Public Sub OnIntervalChanged()
+    m_intervalexpired = False
     RaiseEvent IntervalChanged(Me, Me.Interval)
   End Sub
 
@@ -43,7 +44,7 @@ Public Class GH_Interval2DPicker
   Private Sub NumBox_KeyDown(sender As System.Object, e As System.Windows.Forms.KeyEventArgs) Handles numUMin.KeyDown, numUMax.KeyDown, numVMin.KeyDown, numVMax.KeyDown
     If m_intervalexpired Then
       Select Case e.KeyCode
-        Case Keys.Return, Keys.End
+        Case Keys.Return
           Me.OnIntervalChanged()
       End Select
     End If
