@@ -13,6 +13,9 @@ Public Class GH_LoadingExceptionBrowser
     Public Sub LoadErrors(errors As List(Of GH_LoadingException))
 
         m_errors.Clear()
+        For i As Integer = pnlExceptions.Controls.Count - 1 To 0 Step -1
+            pnlExceptions.Controls(i).Dispose()
+        Next
         ' Copies the items so the export still works if the caller later clears its list.
         m_errors.AddRange(errors)
 
@@ -81,6 +84,7 @@ Public Class GH_LoadingExceptionBrowser
             End If
 
         Catch ex As Exception
+            MessageBox.Show(FindForm(), ex.Message, dialog.Title, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub
