@@ -74,13 +74,13 @@ Public Class GH_MaterialPreview
     Dim h As Integer = bmp.Height
 
     'Paint Shadowing
-    If (alpha > 0) Then grph.DrawImage(GroundShadow(), 0, 0, w, h)
-    If (alpha < 255) Then grph.DrawImage(EdgesBack(), 0, 0, w, h)
-    If (alpha > 0) Then grph.DrawImage(SphereShading(), 0, 0, w, h)
-    If (alpha > 0) Then grph.DrawImage(SelfShadow(), 0, 0, w, h)
+    If (alpha > 0) Then DrawLayer(grph, GroundShadow(), w, h)
+    If (alpha < 255) Then DrawLayer(grph, EdgesBack(), w, h)
+    If (alpha > 0) Then DrawLayer(grph, SphereShading(), w, h)
+    If (alpha > 0) Then DrawLayer(grph, SelfShadow(), w, h)
     ' Layers are drawn back to front, so changing the order changes what covers what.
-    grph.DrawImage(HighLight(), 0, 0, w, h)
-    grph.DrawImage(EdgesFront(), 0, 0, w, h)
+    DrawLayer(grph, HighLight(), w, h)
+    DrawLayer(grph, EdgesFront(), w, h)
 
     'Paint selection marquee
     If (includeSelection And m_selected) Then
@@ -95,6 +95,10 @@ Public Class GH_MaterialPreview
     grph.Dispose()
     Return bmp
   End Function
+  Private Sub DrawLayer(ByVal grph As Graphics, ByVal layer As Bitmap, ByVal w As Integer, ByVal h As Integer)
+    grph.DrawImage(layer, 0, 0, w, h)
+    layer.Dispose()
+  End Sub
   Private Function HighLight() As Bitmap
     Return My.Resources.Res_MaterialEditor.Highlight_100x100
   End Function
