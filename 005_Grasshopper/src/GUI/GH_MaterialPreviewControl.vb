@@ -54,7 +54,9 @@ Partial Public Class GH_MaterialPreviewControl
       If (m_preview.Selected = value) Then Return
 
       m_preview.Selected = value
+      Dim oldImage As Image = Me.BackgroundImage
       Me.BackgroundImage = m_preview.Image()
+      If (oldImage IsNot Nothing) Then oldImage.Dispose()
       Me.Refresh()
       RaiseEvent SelectedChanged(Me, New EventArgs)
     End Set
@@ -73,7 +75,9 @@ Partial Public Class GH_MaterialPreviewControl
       ' Handlers may draw onto the bitmap before it becomes the background image.
       RaiseEvent MaterialImagePostPaint(img)
 
+      Dim oldImage As Image = Me.BackgroundImage
       Me.BackgroundImage = img
+      If (oldImage IsNot Nothing) Then oldImage.Dispose()
       Me.Refresh()
 
       ' ColourChanged is held back until the window handle exists, so setting a colour during
