@@ -72,68 +72,81 @@ Namespace Grasshopper.GUI
     Private Sub RefineGrid_CheckedChanged(sender As Object, e As EventArgs) Handles RefineGrid.CheckedChanged
       If Not m_parameters Is Nothing Then
         m_parameters.RefineGrid = RefineGrid.Checked
+        OnMeshingParametersChanged()
       End If
     End Sub
     Private Sub SimplePlanes_CheckedChanged(sender As Object, e As EventArgs) Handles SimplePlanes.CheckedChanged
       If Not m_parameters Is Nothing Then
         m_parameters.SimplePlanes = SimplePlanes.Checked
+        OnMeshingParametersChanged()
       End If
     End Sub
     Private Sub JaggedSeams_CheckedChanged(sender As Object, e As EventArgs) Handles JaggedSeams.CheckedChanged
       If Not m_parameters Is Nothing Then
         m_parameters.JaggedSeams = JaggedSeams.Checked
+        OnMeshingParametersChanged()
       End If
     End Sub
     Private Sub MinimumGridCount_ValueChanged(sender As Object, e As GH_DigitScrollerEventArgs) Handles MinimumGridCount.ValueChanged
       If Not m_parameters Is Nothing Then
         ' The grid count scrollers use zero decimal places, so CInt only drops a trailing ".0".
         m_parameters.GridMinCount = CInt(MinimumGridCount.Value)
+        OnMeshingParametersChanged()
       End If
     End Sub
     Private Sub MaximumGridCount_ValueChanged(sender As Object, e As GH_DigitScrollerEventArgs) Handles MaximumGridCount.ValueChanged
       If Not m_parameters Is Nothing Then
         m_parameters.GridMaxCount = CInt(MaximumGridCount.Value)
+        OnMeshingParametersChanged()
       End If
     End Sub
     Private Sub GridAmplification_ValueChanged(sender As Object, e As GH_DigitScrollerEventArgs) Handles GridAmplification.ValueChanged
       If Not m_parameters Is Nothing Then
         m_parameters.GridAmplification = CDbl(GridAmplification.Value)
+        OnMeshingParametersChanged()
       End If
     End Sub
     Private Sub GridAngle_ValueChanged(sender As Object, e As GH_DigitScrollerEventArgs) Handles GridAngle.ValueChanged
       If Not m_parameters Is Nothing Then
         ' Degrees back to radians, e.g. 45 becomes about 0.7854.
         m_parameters.GridAngle = RhinoMath.ToRadians(CDbl(GridAngle.Value))
+        OnMeshingParametersChanged()
       End If
     End Sub
     Private Sub GridAspectRatio_ValueChanged(sender As Object, e As GH_DigitScrollerEventArgs) Handles GridAspectRatio.ValueChanged
       If Not m_parameters Is Nothing Then
         m_parameters.GridAspectRatio = CDbl(GridAspectRatio.Value)
+        OnMeshingParametersChanged()
       End If
     End Sub
     Private Sub MinimumEdgeLength_ValueChanged(sender As Object, e As GH_DigitScrollerEventArgs) Handles MinimumEdgeLength.ValueChanged
       If Not m_parameters Is Nothing Then
         m_parameters.MinimumEdgeLength = CDbl(MinimumEdgeLength.Value)
+        OnMeshingParametersChanged()
       End If
     End Sub
     Private Sub MaximumEdgeLength_ValueChanged(sender As Object, e As GH_DigitScrollerEventArgs) Handles MaximumEdgeLength.ValueChanged
       If Not m_parameters Is Nothing Then
         m_parameters.MaximumEdgeLength = CDbl(MaximumEdgeLength.Value)
+        OnMeshingParametersChanged()
       End If
     End Sub
     Private Sub Tolerance_ValueChanged(sender As Object, e As GH_DigitScrollerEventArgs) Handles Tolerance.ValueChanged
       If Not m_parameters Is Nothing Then
         m_parameters.Tolerance = CDbl(Tolerance.Value)
+        OnMeshingParametersChanged()
       End If
     End Sub
     Private Sub RelativeTolerance_ValueChanged(sender As Object, e As GH_DigitScrollerEventArgs) Handles RelativeTolerance.ValueChanged
       If Not m_parameters Is Nothing Then
         m_parameters.RelativeTolerance = CDbl(RelativeTolerance.Value)
+        OnMeshingParametersChanged()
       End If
     End Sub
     Private Sub RefineAngle_ValueChanged(sender As Object, e As GH_DigitScrollerEventArgs) Handles RefineAngle.ValueChanged
       If Not m_parameters Is Nothing Then
         m_parameters.RefineAngle = RhinoMath.ToRadians(CDbl(RefineAngle.Value))
+        OnMeshingParametersChanged()
       End If
     End Sub
 #End Region
