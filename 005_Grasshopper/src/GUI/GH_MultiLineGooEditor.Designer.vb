@@ -65,7 +65,7 @@ Partial Class GH_MultilineGooEditor
         Me.InfoLayout.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 25.0!))
         Me.InfoLayout.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 25.0!))
         Me.InfoLayout.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 25.0!))
-        Me.InfoLayout.Controls.Add(Me.PanelBlankInfo, 0, 0)
+        Me.InfoLayout.Controls.Add(Me.PanelBlankInfo, 1, 0)
         Me.InfoLayout.Controls.Add(Me.PanelPathInfo, 2, 0)
         Me.InfoLayout.Controls.Add(Me.PanelLineInfo, 0, 0)
         Me.InfoLayout.Dock = System.Windows.Forms.DockStyle.Bottom
