@@ -625,6 +625,10 @@ EndOfDragDrop:
 
         End If
 
+        m_dragdown = Point.Empty
+        m_dragindex = -1
+        m_draginit = False
+        m_dragging = False
         CreateDragBar(Point.Empty, Point.Empty)
         pnlIcons.Refresh()
 
