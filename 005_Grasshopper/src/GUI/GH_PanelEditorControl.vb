@@ -555,9 +555,9 @@ Public Class GH_PanelEditorControl
       e.Icon = My.Resources.Res_GUI.Panel_Wrap_24x24
     ElseIf (ButtonMultiLine.Contains(e.Point)) Then
       e.Title = "Multiline Items"
-      e.Text = "Wrap wide entries if they exceed the width of the panel"
+      e.Text = "Treat the entire panel content as a single item instead of one item per line"
       e.Description = "(Only applies to panels without incoming wires)"
-      e.Icon = My.Resources.Res_GUI.Panel_Wrap_24x24
+      e.Icon = My.Resources.Res_GUI.Panel_MultiLine_24x24
     ElseIf (ButtonSpecialCodes.Contains(e.Point)) Then
       e.Title = "Special Codes"
       e.Text = "Convert special codes in the text: {space}, {tab}, {newline}"
