@@ -183,6 +183,7 @@ Public Class GH_ParamViewerForm
   End Sub
 
   Private Sub CanvasDocumentChanged(sender As GH_Canvas, e As GH_CanvasDocumentChangedEventArgs)
+    Me.Parameter = Nothing
     Document = e.NewDocument
   End Sub
 
@@ -293,6 +294,7 @@ Public Class GH_ParamViewerForm
       ghCanvas.Graphics.Transform = old_transform
 
       trgPath.Dispose()
+      arrowBrush.Dispose()
     End If
   End Sub
 
