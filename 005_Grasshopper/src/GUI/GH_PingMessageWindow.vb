@@ -27,6 +27,7 @@ Namespace Grasshopper.GUI
       GH_WindowsControlUtil.FixTextRenderingDefault(Controls)
       ' Interval is in milliseconds, so expiry is checked roughly every millisecond.
       m_timer = New Timers.Timer(1.0)
+      m_timer.SynchronizingObject = Me
       AddHandler m_timer.Elapsed, AddressOf TimerTick
       m_timer.Start()
     End Sub
