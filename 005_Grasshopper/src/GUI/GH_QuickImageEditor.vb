@@ -1134,6 +1134,8 @@ Partial Public Class GH_QuickImageEditor
     Dim fgc As New Pen(Color.White, CSng(FrameWidth))
     fgc.LineJoin = LineJoin.Round
     canvas.DrawPath(fgc, fgp)
+    fgc.Dispose()
+    fgp.Dispose()
   End Sub
 
   Private Sub PaintViewport(canvas As Graphics)
@@ -1154,6 +1156,8 @@ Partial Public Class GH_QuickImageEditor
     Dim fgc As New Pen(Color.White, CSng(FrameWidth))
     fgc.LineJoin = LineJoin.Round
     canvas.DrawPath(fgc, fgp)
+    fgc.Dispose()
+    fgp.Dispose()
   End Sub
 
   ''' <summary>
@@ -1210,6 +1214,7 @@ Partial Public Class GH_QuickImageEditor
       If (result = DialogResult.OK) Then
         btm.Save(dialog.FileName, Imaging.ImageFormat.Png)
       End If
+      dialog.Dispose()
       btm.Dispose() : btm = Nothing
     End If
 
@@ -1254,6 +1259,7 @@ Partial Public Class GH_QuickImageEditor
       ' lands at (0, 0). For example, a crop at (100, 50) sized 400x300 gives a 400x300 bitmap
       ' with the canvas drawn at (-100, -50).
       rec = Rectangle.Intersect(rec, ImagePanel.ClientRectangle)
+      If rec.IsEmpty Then rec = New Rectangle(0, 0, CanvasImage.Width, CanvasImage.Height)
       img = New Bitmap(rec.Width, rec.Height, Imaging.PixelFormat.Format32bppArgb)
 
       ofsx = -rec.X
