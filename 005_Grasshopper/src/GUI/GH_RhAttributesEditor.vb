@@ -218,6 +218,7 @@ Public Class GH_RhAttributesEditor
     End If
 
     e.Graphics.FillRectangle(colour, pnlColour.ClientRectangle)
+    colour.Dispose()
     GH_GraphicsUtil.ShadowRectangle(e.Graphics, pnlPicker.ClientRectangle, 5, 50)
   End Sub
 
@@ -308,7 +309,7 @@ Public Class GH_RhAttributesEditor
       Dim name As String = data.ToString()
       If (Not String.IsNullOrWhiteSpace(name)) Then
         cmbDisplayMode.Items.Add(data)
-        If (cmbMode.Items.Count > 25) Then Exit For
+        If (cmbDisplayMode.Items.Count > 25) Then Exit For
       End If
     Next
 
