@@ -437,7 +437,7 @@ Namespace Grasshopper.GUI
       End If
     End Sub
     Private Sub HideTextInput()
-      BorderStyle = m_border_cache
+      If txtInput.Right > 0 Then BorderStyle = m_border_cache
       txtInput.Clear()
       txtInput.Left = -100
       txtInput.Top = 0
