@@ -254,7 +254,7 @@ Public Class GH_TextInputBaseControl
 
     Private Sub textboxInput_TextChanged(sender As Object, e As EventArgs) Handles textboxInput.TextChanged
         ' When off, typing never opens the editor and only double-click does.
-        If Me.ShowTextInputOnKeyDown = False Then Exit Sub
+        If Me.ShowTextInputOnKeyDown = False AndAlso Not Me.IsTextInputActive Then Exit Sub
 
         ' Don't change text input on empty inputs
         If Me.textboxInput.TextLength = 0 Then Exit Sub
