@@ -127,6 +127,7 @@ Public Class GH_UndoServerBrowser
           End If
         Next
       End If
+      format.Dispose()
     End If
   End Sub
 End Class
