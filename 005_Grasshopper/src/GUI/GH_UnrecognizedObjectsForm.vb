@@ -12,7 +12,9 @@ Partial Public Class GH_UnrecognizedObjectsForm
     GH_WindowsControlUtil.FixTextRenderingDefault(Me.Controls)
 
     ' The Object column takes whatever width the other three leave, minus 10.
-    ColumnObject.Width = ListView.Width - (ColumnLibrary.Width + ColumnVersion.Width + ColumnAuthor.Width + 10)
+    ' If nothing is left, the Object column keeps its designer width.
+    Dim objectWidth As Integer = ListView.Width - (ColumnLibrary.Width + ColumnVersion.Width + ColumnAuthor.Width + 10)
+    If (objectWidth > 0) Then ColumnObject.Width = objectWidth
 
     Dim msg As New StringBuilder()
 
