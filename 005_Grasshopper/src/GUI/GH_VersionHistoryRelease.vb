@@ -21,6 +21,7 @@ Public Partial Class GH_VersionHistoryRelease
         MessageList.Clear()
         FeatureList.Clear()
         BugFixList.Clear()
+        VersionText.Text = String.Empty
 
         For Each line As String In lines
 
