@@ -79,6 +79,7 @@ Public Class GH_YakDownloadForm
       End Try
 
       If tryGuid Then
+        Try
         Dim project = Await client.Search("guid:" & item.Id.ToString)
         ' Exactly one match is required. Zero or several matches count as not found.
         If project.Length = 1 Then
@@ -96,6 +97,13 @@ Public Class GH_YakDownloadForm
           Me.TextBox.AppendText(String.Format("Couldn't find {0} ({1})", item.Name, If(item.Version, "")) & Environment.NewLine)
           Me.TextBox.ScrollToCaret()
         End If
+        Catch ex As Exception
+          notfound += 1
+          If Not Me.Cancelled Then
+            Me.TextBox.AppendText(ex.Message & Environment.NewLine)
+            Me.TextBox.ScrollToCaret()
+          End If
+        End Try
       End If
     Next
 
