@@ -682,6 +682,7 @@ Public Class GH_Gradient
         ' its cached copy.
         If (reg_delete.Contains(pt) OrElse Not reg_clamp.Contains(pt)) Then
           m_grips.Remove(m_dragGrip)
+          m_dragMode = DragMode.Delete
 
           OnGradientChangedIntermediate()
 
@@ -718,6 +719,7 @@ Public Class GH_Gradient
         Next
         m_dragGrip.Parameter = t
         m_dragGrip.Selected = True
+        m_dragMode = DragMode.Drag
         m_grips.Add(m_dragGrip)
         m_grips.Sort()
 
@@ -831,6 +833,7 @@ Public Class GH_Gradient
       OnSelectionChanged()
       OnGradientChanged()
     End If
+    dialog.Dispose()
   End Sub
 
 #End Region
@@ -1080,7 +1083,9 @@ Public Class GH_Gradient
       ' Space before the first grip and after the last is filled with the flat end colour.
       If (m_grips(0).Parameter > 0.0) Then
         Dim rc = GradientBlock(dest, 0.0, m_grips(0).Parameter)
-        g.FillRectangle(New SolidBrush(m_grips(0).ColourLeft), rc)
+        Using sb As New SolidBrush(m_grips(0).ColourLeft)
+          g.FillRectangle(sb, rc)
+        End Using
       End If
 
       For i As Integer = 0 To l - 1
@@ -1122,7 +1127,9 @@ Public Class GH_Gradient
 
       If (m_grips(l).Parameter < 1.0) Then
         Dim rc = GradientBlock(dest, m_grips(l).Parameter, 1.0)
-        g.FillRectangle(New SolidBrush(m_grips(l).ColourRight), rc)
+        Using sb As New SolidBrush(m_grips(l).ColourRight)
+          g.FillRectangle(sb, rc)
+        End Using
       End If
 
       g.SmoothingMode = mode0
