@@ -492,6 +492,7 @@ Namespace Grasshopper.GUI
         path.CloseAllFigures()
         ' connect = False keeps each iso-contour a separate figure.
         blob.AddPath(path, False)
+        path.Dispose()
       Next
 
       Return blob
