@@ -409,12 +409,12 @@ Namespace Grasshopper.GUI.HTML
     ''' </summary>
     Public Shared Function ReplaceSpecialCharCodes(ByVal source As String) As String
       Dim result As String = source
-      result = result.Replace("©", "&#169")
-      result = result.Replace("®", "&#174")
-      result = result.Replace("²", "&#178")
-      result = result.Replace("³", "&#179")
-      result = result.Replace("×", "&#215")
-      result = result.Replace("™", "&#8482")
+      result = result.Replace("©", "&#169;")
+      result = result.Replace("®", "&#174;")
+      result = result.Replace("²", "&#178;")
+      result = result.Replace("³", "&#179;")
+      result = result.Replace("×", "&#215;")
+      result = result.Replace("™", "&#8482;")
       Return result
     End Function
 
@@ -426,7 +426,7 @@ Namespace Grasshopper.GUI.HTML
       Dim result As String = source
       result = result.Replace("~", "&nbsp;")
       result = result.Replace("●", "&#9679;")
-      result = result.Replace("○", "&#9689;")
+      result = result.Replace("○", "&#9675;")
       result = result.Replace("│", "&#9474;")
       result = result.Replace("─", "&#9472;")
       result = result.Replace("┌", "&#9484;")
@@ -473,7 +473,7 @@ Namespace Grasshopper.GUI.HTML
     Public Function HtmlFormat() As String
 
       Dim sLines As New List(Of String)
-      sLines.Add("<!-- <!DOCTYPE HTML PUBLIC ""-//W3C//DTD HTML 4.0 Transitional//EN"">")
+      sLines.Add("<!-- <!DOCTYPE HTML PUBLIC ""-//W3C//DTD HTML 4.0 Transitional//EN""> -->")
       sLines.Add("<HTML>")
 
       'Header
