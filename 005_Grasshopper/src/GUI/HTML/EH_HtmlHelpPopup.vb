@@ -71,7 +71,7 @@ Namespace Grasshopper.GUI.HTML
     End Sub
 
     Public Sub SetLocation(ByVal pt As System.Drawing.Point)
-      EH_WindowsFormUtil.CenterFormOnCursor(Me, True)
+      Me.Location = pt
     End Sub
 #End Region
 
