@@ -161,7 +161,7 @@ Namespace Grasshopper.GUI.HTML
       ' Order is selector (culture-sensitive string comparison), then property count, then
       ' properties pairwise in insertion order. The same properties in another order are not
       ' equal.
-      Dim rc As Integer = m_selector.CompareTo(other.m_selector)
+      Dim rc As Integer = String.Compare(m_selector, other.m_selector)
       If (rc <> 0) Then Return rc
 
       If (m_properties.Count < other.m_properties.Count) Then Return -1
