@@ -63,8 +63,8 @@ Namespace Grasshopper.GUI.HTML
         If (Not Me.IsStyleDefined(s)) Then
           ' An identical style is skipped. A different style with an existing selector reaches
           ' m_lut.Add, which throws for a duplicate key.
-          m_styles.Add(s)
           m_lut.Add(s.Selector, s)
+          m_styles.Add(s)
         End If
       Next
     End Sub
