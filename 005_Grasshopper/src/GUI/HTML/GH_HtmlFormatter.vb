@@ -386,7 +386,7 @@ Namespace Grasshopper.GUI.HTML
       ' matter.
       rc = rc.Replace("~", "&nbsp;")
       rc = rc.Replace("●", "&#9679;")
-      rc = rc.Replace("○", "&#9689;")
+      rc = rc.Replace("○", "&#9675;")
       rc = rc.Replace("│", "&#9474;")
       rc = rc.Replace("─", "&#9472;")
       rc = rc.Replace("┌", "&#9484;")
