@@ -147,7 +147,7 @@ Public Class GH_HtmlHelpPopup
     Dim syntax As String = obj.HtmlHelp_Source()
     ' A null or empty source shows a message and returns False without creating the browser.
     If (syntax Is Nothing OrElse syntax.Length = 0) Then
-      MsgBox("We're sorry. Help is not yet available for this object", MsgBoxStyle.Information, "Help: " + Me.Name)
+      MsgBox("We're sorry. Help is not yet available for this object", MsgBoxStyle.Information, "Help: " + obj.Name)
       Return False
     End If
 
