@@ -144,7 +144,7 @@ Public Class GH_HtmlWriter
     text = text.Replace("""", "&quot;")
     text = text.Replace("<", "&lt;")
     text = text.Replace(">", "&gt;")
-    text = text.Replace("/", "&frasl;")
+    text = text.Replace("/", "&#47;")
 
     Return text
   End Function
@@ -209,7 +209,7 @@ Public Class GH_HtmlWriter
 
 
   Private Sub WriteHTMLDocumentStart()
-    AddLine("<DOCTYPE HTML PUBLIC ""-//W3C//DTD HTML 4.0//EN"" ""http://www.w3.org/TR/REC-html40/strict.dtd"">")
+    AddLine("<!DOCTYPE HTML PUBLIC ""-//W3C//DTD HTML 4.0//EN"" ""http://www.w3.org/TR/REC-html40/strict.dtd"">")
     AddLine("<html>")
     IncrementIndentation()
   End Sub
