@@ -136,6 +136,7 @@ Public Class GH_MRU_Label
 
       pen.Dispose()
       brush.Dispose()
+      path.Dispose()
     End If
 
     If (Not (m_icon Is Nothing)) Then
@@ -161,8 +162,11 @@ Public Class GH_MRU_Label
         e.Graphics.DrawString(String.Format("{0}{1}", m_filename, m_fileextension), Me.Font, Brushes.Black, bnd, sf)
       Else
         ' Alpha 100 renders the name of a missing file as grey.
-        e.Graphics.DrawString(String.Format("{0}{1}", m_filename, m_fileextension), Me.Font, New SolidBrush(Color.FromArgb(100, System.Drawing.Color.Black)), bnd, sf)
+        Using fade As New SolidBrush(Color.FromArgb(100, System.Drawing.Color.Black))
+          e.Graphics.DrawString(String.Format("{0}{1}", m_filename, m_fileextension), Me.Font, fade, bnd, sf)
+        End Using
       End If
+      sf.Dispose()
     End If
 
   End Sub
