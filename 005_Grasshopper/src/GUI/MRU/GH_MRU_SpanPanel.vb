@@ -117,6 +117,8 @@ Public Class GH_MRU_SpanPanel
       ' Reset before the shadow and later drawing so they are not rotated.
       G.ResetTransform()
       bb.Dispose()
+      m.Dispose()
+      sf.Dispose()
 
     End If
 
@@ -152,7 +154,10 @@ Public Class GH_MRU_SpanPanel
   Public Sub ContentResize()
     Dim text_height As Integer = 10
 
-    Dim bnd As SizeF = Me.CreateGraphics.MeasureString(m_span_tag, Me.Font)
+    Dim bnd As SizeF
+    Using cg As Graphics = Me.CreateGraphics()
+      bnd = cg.MeasureString(m_span_tag, Me.Font)
+    End Using
     text_height = Convert.ToInt32(Math.Max(text_height, bnd.Width + 10))
 
     Dim label_height As Integer = 0
