@@ -145,9 +145,10 @@ Public Class GH_MRU_TimeLine
 
   Private Sub Label_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
     Try
-      ' Exceptions thrown by subscribers are caught and discarded here.
+      ' Exceptions thrown by subscribers are caught and reported to the user here.
       RaiseEvent MRU_BrowserFilePicked(Me, CType(sender, GH_MRU_Label).FilePath)
     Catch ex As Exception
+      MessageBox.Show(Me, ex.Message, "Recent files", MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Try
   End Sub
 
