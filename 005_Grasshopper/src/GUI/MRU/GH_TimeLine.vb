@@ -84,6 +84,13 @@ Namespace Grasshopper.GUI.MRU
       CreateSpans()
       PopulateSpans(entries)
       LayoutSpans()
+      If IsHandleCreated Then
+        For Each span In m_spans
+          For Each entry In span.Entries
+            entry.ResolveFileState()
+          Next
+        Next
+      End If
     End Sub
 
     ''' <summary>
@@ -300,7 +307,7 @@ Namespace Grasshopper.GUI.MRU
     End Property
 
     ''' <summary>
-    ''' File existence is checked only here. Each entry starts its own background thread and
+    ''' File existence is checked here, and in SetupTimeline once the handle exists. Each entry starts its own background thread and
     ''' repaints the panel when the check finishes.
     ''' </summary>
     Private Sub GH_TimeLine_HandleCreated(sender As Object, e As EventArgs) Handles Me.HandleCreated
