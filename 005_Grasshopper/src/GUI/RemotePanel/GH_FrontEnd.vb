@@ -30,7 +30,7 @@ Namespace Grasshopper.GUI.RemotePanel
     Private m_drag_info As GH_MouseTracker
     Private m_drag_mode As GH_DragMode = GH_DragMode.none
     Private m_drag_group_info As GH_DragInfo
-    Private m_drag_group_index As Integer
+    Private m_drag_group_index As Integer = -1
     Private m_drag_content_start As Point
     Private m_drag_content_offset As Integer
     Private m_drag_node As GH_Node
