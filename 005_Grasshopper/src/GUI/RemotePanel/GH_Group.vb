@@ -164,8 +164,8 @@ Namespace Grasshopper.GUI.RemotePanel
 
     Public Sub AppendObject(ByVal obj As GH_Node)
       If obj Is Nothing Then Throw New ArgumentNullException("obj")
-      ' Child changes bubble up as layout or display expiry of the group. The handlers are only
-      ' detached through RemoveObject.
+      ' Child changes bubble up as layout or display expiry of the group. The handlers are
+      ' detached through RemoveObject and RemovePlaceHolders.
       AddHandler obj.LayoutExpired, AddressOf ChildLayoutExpired
       AddHandler obj.DisplayExpired, AddressOf ChildDisplayExpires
       m_objects.Add(obj)
@@ -202,6 +202,8 @@ Namespace Grasshopper.GUI.RemotePanel
       Dim dirty As Boolean = False
       For i As Integer = 0 To m_objects.Count - 1
         If TypeOf m_objects(i) Is GH_PlaceHolder Then
+          RemoveHandler m_objects(i).LayoutExpired, AddressOf ChildLayoutExpired
+          RemoveHandler m_objects(i).DisplayExpired, AddressOf ChildDisplayExpires
           dirty = True
         Else
           newobjs.Add(m_objects(i))
