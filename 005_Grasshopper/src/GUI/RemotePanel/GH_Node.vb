@@ -10,6 +10,8 @@ Namespace Grasshopper.GUI.RemotePanel
 
     '''<summary>Stores the owner ID.</summary>
     Private m_owner_id As Guid = Guid.Empty
+    '''<summary>Stores the most recently created context menu.</summary>
+    Private m_menu As ContextMenuStrip
 
 #Region " Construction "
 
@@ -37,10 +39,19 @@ Namespace Grasshopper.GUI.RemotePanel
       ' Right-click outside edit mode shows the owner's menu. An empty menu returns Ignore instead
       ' of showing nothing.
       If Not Me.FrontEnd.EditMode AndAlso e.Button = Windows.Forms.MouseButtons.Right AndAlso (Me.Owner IsNot Nothing) Then
+        If m_menu IsNot Nothing Then
+          m_menu.Dispose()
+          m_menu = Nothing
+        End If
         Dim cms As New ContextMenuStrip
         Me.Owner.AppendMenuItems(cms)
 
-        If cms.Items.Count = 0 Then Return GH_ObjectResponse.Ignore
+        If cms.Items.Count = 0 Then
+          cms.Dispose()
+          Return GH_ObjectResponse.Ignore
+        End If
+
+        m_menu = cms
 
         cms.Show(Cursor.Position)
         Return GH_ObjectResponse.Handled
@@ -111,6 +122,7 @@ Namespace Grasshopper.GUI.RemotePanel
       Dim HatchB As New Drawing2D.HatchBrush(Drawing2D.HatchStyle.LargeCheckerBoard, Color.FromArgb(250, 250, 250), Color.FromArgb(230, 230, 230))
       Graphics.FillRectangle(HatchB, 0, 0, c_area.Width, c_area.Height)
       HatchB.Dispose()
+      Graphics.Dispose()
 
       Dim temp As New GH_MemoryBitmap(m_texture)
       ' The edges fade over 3 pixels and are then blurred, so the slot has soft borders.
