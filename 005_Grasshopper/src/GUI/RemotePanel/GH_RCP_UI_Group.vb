@@ -220,6 +220,8 @@ Namespace Grasshopper.GUI.RemotePanel
       For i As Integer = 0 To m_objects.Count - 1
         If (TypeOf (Me.m_objects(i)) Is GH_RCP_UI_PlaceHolder) Then
           found = True
+          RemoveHandler m_objects(i).LayoutExpired, AddressOf ChildLayoutExpired
+          RemoveHandler m_objects(i).DisplayExpired, AddressOf ChildDisplayExpires
         Else
           clean_list.Add(Me.m_objects(i))
         End If
