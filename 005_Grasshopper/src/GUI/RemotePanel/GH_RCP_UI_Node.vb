@@ -5,6 +5,7 @@ Namespace Grasshopper.GUI.RemotePanel
   Public MustInherit Class GH_RCP_UI_Node
     Inherits Grasshopper.GUI.RemotePanel.GH_RCP_UI_Element
     Private m_owner_id As Guid = Guid.Empty
+    Private m_menu As Windows.Forms.ContextMenuStrip = Nothing
 
     Public MustOverride ReadOnly Property Owner As Kernel.IGH_DocumentObject
 
@@ -26,9 +27,15 @@ Namespace Grasshopper.GUI.RemotePanel
     Public Overrides Function RespondToMouseClick(ByVal e As System.Windows.Forms.MouseEventArgs) As Canvas.GH_ObjectResponse
       If (Me.FrontEnd.EditMode = False AndAlso e.Button = Windows.Forms.MouseButtons.Right) Then
         If (Me.Owner IsNot Nothing) Then
-          Dim menu As New Windows.Forms.ContextMenuStrip
+          If (m_menu IsNot Nothing) Then m_menu.Dispose()
+          m_menu = New Windows.Forms.ContextMenuStrip
+          Dim menu As Windows.Forms.ContextMenuStrip = m_menu
           Me.Owner.AppendMenuItems(menu)
-          If (menu.Items.Count = 0) Then Return Canvas.GH_ObjectResponse.Ignore
+          If (menu.Items.Count = 0) Then
+            menu.Dispose()
+            m_menu = Nothing
+            Return Canvas.GH_ObjectResponse.Ignore
+          End If
           menu.Show(Windows.Forms.Cursor.Position)
           Return Canvas.GH_ObjectResponse.Handled
         End If
