@@ -54,6 +54,7 @@ Namespace Grasshopper.GUI.RemotePanel
       Dim hatch As New HatchBrush(HatchStyle.LargeCheckerBoard, Color.FromArgb(250, 250, 250), Color.FromArgb(230, 230, 230))
       G.FillRectangle(hatch, 0, 0, client.Width, client.Height)
       hatch.Dispose()
+      G.Dispose()
 
       Dim bmp As New Kernel.GH_MemoryBitmap(m_texture)
       ' Fades a 3 px border and then blurs the alpha, giving soft edges to the hatch.
