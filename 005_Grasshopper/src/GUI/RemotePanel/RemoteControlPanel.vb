@@ -73,6 +73,11 @@ Namespace Grasshopper.GUI.RemotePanel
       End If
     End Sub
 
+    Private Sub RemoteControlPanel_Disposed(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Disposed
+      RemoveHandler Instances.CanvasCreated, AddressOf CanvasCreated
+      RemoveHandler Instances.CanvasDestroyed, AddressOf CanvasDestroyed
+    End Sub
+
     Private Sub CanvasCreated(canvas As GH_Canvas)
       AddHandler canvas.DocumentChanged, AddressOf CanvasDocumentChanged
     End Sub
