@@ -90,11 +90,11 @@ Public Class GH_RibbonDropdown
     End Sub
     Private Function OwnerBarRegion_Screen() As Rectangle
         OwnerBarRegion_Screen = m_owner.PanelBarRegion
-        m_owner.Owner.Owner.RectangleToScreen(OwnerBarRegion_Screen)
+        OwnerBarRegion_Screen = m_owner.Owner.Owner.RectangleToScreen(OwnerBarRegion_Screen)
     End Function
     Private Function OwnerBarRegion_Panel() As Rectangle
         OwnerBarRegion_Panel = OwnerBarRegion_Screen()
-        pnlBar.RectangleToClient(OwnerBarRegion_Panel)
+        OwnerBarRegion_Panel = pnlBar.RectangleToClient(OwnerBarRegion_Panel)
     End Function
 
     Private Sub GenerateTitleImage()
@@ -111,6 +111,8 @@ Public Class GH_RibbonDropdown
         g.TextRenderingHint = GH_TextRenderingConstants.GH_CrispText
         g.Clear(Color.Transparent)
         g.FillPath(b1, path)
+        b1.Dispose()
+        path.Dispose()
 
         Dim center_format As StringFormat = GH_TextRenderingConstants.CenterCenter
 
@@ -137,6 +139,7 @@ Public Class GH_RibbonDropdown
         ' colour at the bottom.
         Dim gb As New Drawing2D.LinearGradientBrush(pnlBar.ClientRectangle, Color.FromArgb(100, c1), c1, Drawing2D.LinearGradientMode.Vertical)
         g.FillRectangle(gb, pnlBar.ClientRectangle)
+        gb.Dispose()
         g.Dispose()
 
         Me.pnlBar.BackgroundImage = bmp
