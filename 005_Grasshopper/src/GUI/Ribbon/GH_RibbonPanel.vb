@@ -106,7 +106,9 @@ Namespace Grasshopper.GUI.Ribbon
 
       For Each item As GH_RibbonItem In m_items
         If item.Proxy.Guid <> id Then Continue For
-        If item.Proxy.Exposure <> exposure Then Continue For
+        Dim itemExposure As GH_Exposure = item.Proxy.Exposure
+        If itemExposure = GH_Exposure.dropdown Then itemExposure = GH_Exposure.octonary Or GH_Exposure.dropdown
+        If itemExposure <> exposure Then Continue For
         Return True
       Next
       Return False
