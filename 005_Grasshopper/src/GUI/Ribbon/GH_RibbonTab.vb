@@ -202,12 +202,12 @@ Namespace Grasshopper.GUI.Ribbon
     Private Sub StackPanelsLeftToRight()
       If m_panels.Count = 0 Then Return
 
-      Dim current As Integer = 0
       Dim columnBounds = ClientRegion
+      Dim current As Integer = columnBounds.X
 
       For i = 0 To m_panels.Count - 1
         ' Each panel starts at the previous panel's right edge with no gap. For example, widths
-        ' 120 and 80 give x positions 0 and 120.
+        ' 120 and 80 give x positions L and L + 120, where L is the client region's left edge.
         m_panels(i).MoveTo(current, columnBounds.Y)
         current = m_panels(i).Region.Right
       Next
