@@ -135,6 +135,7 @@ Public Class EH_RibbonControl
             ' Hidden tabs are not laid out, so switching tabs needs a new LayoutRibbon.
             If (t.Visible) Then t.PerformLayout()
         Next
+        g.Dispose()
     End Sub
 
     Private Sub EH_RibbonControl_SizeChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.SizeChanged
