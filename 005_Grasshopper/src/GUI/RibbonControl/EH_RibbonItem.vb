@@ -195,9 +195,9 @@ Namespace Grasshopper.GUI.RibbonControl
 
 #Region "Compare Items"
         Public Function CompareTo(ByVal other As EH_RibbonItem) As Integer Implements System.IComparable(Of EH_RibbonItem).CompareTo
-            ' Any item with an empty or null name compares equal to every other item.
-            If String.IsNullOrEmpty(m_item.Name) Then Return 0
-            If String.IsNullOrEmpty(other.m_item.Name) Then Return 0
+            ' Items with an empty or null name compare equal to each other and sort before named items.
+            If String.IsNullOrEmpty(m_item.Name) Then Return If(String.IsNullOrEmpty(other.m_item.Name), 0, -1)
+            If String.IsNullOrEmpty(other.m_item.Name) Then Return 1
             Return m_item.Name.CompareTo(other.m_item.Name)
         End Function
 #End Region
