@@ -494,7 +494,9 @@ Namespace Grasshopper.GUI.RibbonControl
       bbrush.Dispose()
 
       'Render the panel drop button
-      g.DrawImage(My.Resources.FoldOutIcon, bbar.Right - 11, bbar.Y + 2, 11, 11)
+      Using fold_icon As Image = My.Resources.FoldOutIcon
+        g.DrawImage(fold_icon, bbar.Right - 11, bbar.Y + 2, 11, 11)
+      End Using
 
 
       ' -- Render Panel Name
