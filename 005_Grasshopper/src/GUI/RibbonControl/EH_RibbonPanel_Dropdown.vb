@@ -70,6 +70,12 @@ Partial Public Class EH_RibbonPanel_Dropdown
         FadeOut()
     End Sub
 
+    Private Sub EH_RibbonPanelDropdown_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles Me.FormClosed
+        Dim img As Image = pnlBar.BackgroundImage
+        pnlBar.BackgroundImage = Nothing
+        If img IsNot Nothing Then img.Dispose()
+    End Sub
+
 #End Region
 
 #Region "Methods"
@@ -80,13 +86,13 @@ Partial Public Class EH_RibbonPanel_Dropdown
 
     Protected Function OwnerBarRegion_Screen() As Rectangle
         Dim loc As Rectangle = m_owner.PanelBarRegion()
-        m_owner.Owner.Owner.RectangleToScreen(loc)
+        loc = m_owner.Owner.Owner.RectangleToScreen(loc)
         Return loc
     End Function
 
     Protected Function OwnerBarRegion_Panel() As Rectangle
         Dim loc As Rectangle = OwnerBarRegion_Screen()
-        pnlBar.RectangleToClient(loc)
+        loc = pnlBar.RectangleToClient(loc)
         Return loc
     End Function
 
@@ -107,6 +113,8 @@ Partial Public Class EH_RibbonPanel_Dropdown
         g.Clear(Color.Transparent)
 
         g.FillPath(side_brush, title_shape)
+        side_brush.Dispose()
+        title_shape.Dispose()
         Dim sFormat As StringFormat = EH_RibbonPainter.Format_Center
 
         Dim vflip As New Drawing2D.Matrix()
@@ -129,6 +137,7 @@ Partial Public Class EH_RibbonPanel_Dropdown
         ' The gradient is painted after the text and icon, so it tints over them.
         Dim grfm_br As New Drawing2D.LinearGradientBrush(grfm_rect, Color.FromArgb(100, side_col), side_col, Drawing2D.LinearGradientMode.Vertical)
         g.FillRectangle(grfm_br, grfm_rect)
+        grfm_br.Dispose()
 
         g.Dispose()
 
@@ -159,10 +168,10 @@ Partial Public Class EH_RibbonPanel_Dropdown
         ' Requires a non-empty list. With zero objects the row count comes from 0 / 0.
         Dim obj_total As Integer = Objects.Count
         ' VB "/" divides as floating point. For 23 objects, maxsbcol = ceil(2.3) = 3, rows =
-        ' floor(23 / 3) = 7 and odd_cols = ceil(23 / 7) = 4.
+        ' floor(23 / 3) = 7 and odd_cols = ceil(23 / 8) = 3.
         Dim maxsbcol As Double = Math.Ceiling(CDbl(obj_total / 10))
         Dim rows As Integer = Convert.ToInt32(Math.Floor(CDbl(obj_total / maxsbcol)))
-        Dim odd_cols As Integer = Convert.ToInt32(Math.Ceiling(CDbl(obj_total) / CDbl(rows)))
+        Dim odd_cols As Integer = Convert.ToInt32(Math.Ceiling(CDbl(obj_total) / CDbl(rows + 1)))
 
         Dim index As Integer = -1
         Dim current_left As Integer = 0
