@@ -99,6 +99,7 @@ Namespace Grasshopper.GUI.RibbonControl
 
       ' A fresh instance is built only to fill the help popup. Results that are not
       ' GH_DocumentObject are ignored.
+      If (Me.m_item Is Nothing) Then Return GH_RibbonMouseEvent.Ignored
       Dim obj_raw As Kernel.IGH_DocumentObject = Me.m_item.CreateNewInstance
       If (obj_raw Is Nothing) Then Return GH_RibbonMouseEvent.Ignored
       If (Not TypeOf (obj_raw) Is Kernel.GH_DocumentObject) Then Return GH_RibbonMouseEvent.Ignored
@@ -133,6 +134,7 @@ Namespace Grasshopper.GUI.RibbonControl
 
         Return GH_RibbonMouseEvent.Handled
       ElseIf (e.Button = Windows.Forms.MouseButtons.Right) Then
+        If (Me.m_item Is Nothing) Then Return GH_RibbonMouseEvent.Ignored
         Dim menu As New Windows.Forms.ToolStripDropDownMenu
         Kernel.GH_DocumentObject.Menu_AppendGenericMenuItem(menu, "Component info", New EventHandler(AddressOf Menu_ComponentInfoClicked), My.Resources.Res_SignalIcons.Info_16x16, Nothing, True, False)
 
