@@ -139,7 +139,7 @@ Namespace Grasshopper.GUI.Ribbon
 
       ' The default outline is the content rectangle alone, closed by repeating its first corner.
       Dim points() As Point = {c_tl1, c_tr1, c_br1, c_bl1, c_tl1}
-      If (Not (c_tr0.X > c_tl1.X AndAlso c_tl0.X < c_tr1.X)) Then
+      If (c_tr0.X > c_tl1.X AndAlso c_tl0.X < c_tr1.X) Then
         If (c_tl0.X <= c_tl1.X) Then
           points = {c_t1, c_tr0, c_br0, c_tr1, c_br1, c_bl1, c_t1}
         ElseIf (c_tr0.X >= c_tr1.X) Then
