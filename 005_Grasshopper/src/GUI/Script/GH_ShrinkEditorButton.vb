@@ -39,12 +39,14 @@ Namespace Grasshopper.GUI.Script
         ' Undoes the deactivation steps: clears the snapshot, brings back the border and controls,
         ' then restores the size.
         If Me.Shrunk Then
+          Dim oldImage = winForm.BackgroundImage
           winForm.BackgroundImage = Nothing
+          If oldImage IsNot Nothing Then oldImage.Dispose()
           winForm.FormBorderStyle = FormBorderStyle.Sizable
 
           Dim bounds As Rectangle = Me.Frame
           If bounds.IsEmpty Then
-            bounds = New Rectangle(winForm.Left, winForm.Right, 600, 400)
+            bounds = New Rectangle(winForm.Left, winForm.Top, 600, 400)
           End If
 
           winForm.SetBounds(bounds.X, bounds.Y, bounds.Width, bounds.Height)
@@ -95,6 +97,8 @@ Namespace Grasshopper.GUI.Script
         g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
         g.DrawImage(map, 0, 0, thumbnail.Width, thumbnail.Height)
         g.DrawRectangle(Pens.Black, 0, 0, thumbnail.Width - 1, thumbnail.Height - 1)
+        g.Dispose()
+        map.Dispose()
 
         ' Lowered first, so the 320x200 minimum does not override the thumbnail bounds set below.
         winForm.MinimumSize = New Size(10, 10)
