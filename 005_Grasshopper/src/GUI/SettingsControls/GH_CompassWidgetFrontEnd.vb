@@ -34,6 +34,7 @@ Public Class GH_CompassWidgetFrontEnd
   Private Sub WidgetDisplayChanged()
     Me.checkDrawObjects.Checked = GH_CompassWidget.DrawObjects
     Me.checkDrawSelected.Checked = GH_CompassWidget.DrawSelectionOnly
+    Me.checkDrawSelected.Enabled = Me.checkDrawObjects.Checked
   End Sub
 
   Private Sub checkShow_CheckedChanged(sender As Object, e As EventArgs) Handles checkShow.CheckedChanged
