@@ -33,6 +33,9 @@ Public Class GH_DocumentPreviewColourSettingsFrontEnd
 
     Private Sub GH_DocumentPreviewColourSettingsFrontEnd_HandleDestroyed(sender As Object, e As EventArgs) Handles MyBase.HandleDestroyed
 
+        If (m_document IsNot Nothing) Then RemoveHandler m_document.SettingsChanged, AddressOf DocumentSettingsChanged
+        m_document = Nothing
+
         If Instances.DocumentEditor Is Nothing Then Return
         ' Mirrors the subscription made in Load, so the canvas does not keep calling or holding
         ' this control once its handle is gone.
