@@ -33,6 +33,7 @@ Namespace Grasshopper.GUI.Stacks
     Private m_stack_1 As New List(Of Rectangle)
     Private m_motion As New List(Of GH_Motion)
     Private m_timer As System.Timers.Timer
+    Private ReadOnly m_timer_lock As New Object()
 
 #End Region
 
@@ -294,8 +295,12 @@ Namespace Grasshopper.GUI.Stacks
     ''' update draws the final boxes, then the completion callback runs.
     ''' </summary>
     Private Sub Timer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
-      If Not Me.InMotion Then
-        DestroyTimer()
+      Dim finished As Boolean
+      SyncLock m_timer_lock
+        finished = Not Me.InMotion
+        If finished Then DestroyTimer()
+      End SyncLock
+      If finished Then
         OnUpdateRequired()
         OnLayoutComplete()
       Else
@@ -308,22 +313,26 @@ Namespace Grasshopper.GUI.Stacks
     ''' firing until DestroyTimer.
     ''' </summary>
     Private Sub EnsureTimer()
-      If m_timer Is Nothing Then
-        m_timer = New System.Timers.Timer(m_interval)
-        AddHandler m_timer.Elapsed, AddressOf Timer_Elapsed
+      SyncLock m_timer_lock
+        If m_timer Is Nothing Then
+          m_timer = New System.Timers.Timer(m_interval)
+          AddHandler m_timer.Elapsed, AddressOf Timer_Elapsed
 
-        m_timer.Start()
-      End If
+          m_timer.Start()
+        End If
+      End SyncLock
     End Sub
     Private Sub DestroyTimer()
-      If m_timer IsNot Nothing Then
-        m_timer.Stop()
+      SyncLock m_timer_lock
+        If m_timer IsNot Nothing Then
+          m_timer.Stop()
 
-        RemoveHandler m_timer.Elapsed, AddressOf Timer_Elapsed
+          RemoveHandler m_timer.Elapsed, AddressOf Timer_Elapsed
 
-        ' Dropping the reference lets EnsureTimer create a fresh timer for the next animation.
-        m_timer = Nothing
-      End If
+          ' Dropping the reference lets EnsureTimer create a fresh timer for the next animation.
+          m_timer = Nothing
+        End If
+      End SyncLock
     End Sub
   End Class
 End Namespace
