@@ -218,6 +218,7 @@ Partial Public Class EH_StringList(Of T As IEH_StringListItem)
     item_format.Trimming = StringTrimming.EllipsisCharacter
 
     RenderItems(d_graphics, destination, scroll_ratio, item_font, fore_color, item_format)
+    item_format.Dispose()
 
   End Sub
 
