@@ -177,7 +177,53 @@ Namespace Grasshopper.GUI.Theme
       m_palettes = New GH_PaletteSettings()
 
       If other Is Nothing Then Throw New ArgumentNullException("other")
+
+      m_background.Style = other.m_background.Style
+      m_background.Hatch = other.m_background.Hatch
+      m_background.Colour1 = other.m_background.Colour1
+      m_background.Colour2 = other.m_background.Colour2
+
+      m_page.DrawPage = other.m_page.DrawPage
+      m_page.DrawShadow = other.m_page.DrawShadow
+      m_page.DrawGrid = other.m_page.DrawGrid
+      m_page.EdgeColour = other.m_page.EdgeColour
+      m_page.FillColour = other.m_page.FillColour
+      m_page.ShadowColour = other.m_page.ShadowColour
+      m_page.ShadowSize = other.m_page.ShadowSize
+      m_page.GridColour = other.m_page.GridColour
+      m_page.GridWidth = other.m_page.GridWidth
+      m_page.GridHeight = other.m_page.GridHeight
+      If other.m_page.GridPattern IsNot Nothing Then m_page.GridPattern = CType(other.m_page.GridPattern.Clone(), Single())
+
+      m_wires.DefaultColour = other.m_wires.DefaultColour
+      m_wires.EmptyColour = other.m_wires.EmptyColour
+      m_wires.SelectedColour0 = other.m_wires.SelectedColour0
+      m_wires.SelectedColour1 = other.m_wires.SelectedColour1
+
+      m_objects.GroupColour = other.m_objects.GroupColour
+      m_objects.PanelColour = other.m_objects.PanelColour
+      m_objects.ZuiFillColour = other.m_objects.ZuiFillColour
+      m_objects.ZuiEdgeColour = other.m_objects.ZuiEdgeColour
+
+      m_palettes.NormalStandard = CopyStyle(other.m_palettes.NormalStandard)
+      m_palettes.NormalSelected = CopyStyle(other.m_palettes.NormalSelected)
+      m_palettes.HiddenStandard = CopyStyle(other.m_palettes.HiddenStandard)
+      m_palettes.HiddenSelected = CopyStyle(other.m_palettes.HiddenSelected)
+      m_palettes.LockedStandard = CopyStyle(other.m_palettes.LockedStandard)
+      m_palettes.LockedSelected = CopyStyle(other.m_palettes.LockedSelected)
+      m_palettes.WarningStandard = CopyStyle(other.m_palettes.WarningStandard)
+      m_palettes.WarningSelected = CopyStyle(other.m_palettes.WarningSelected)
+      m_palettes.ErrorStandard = CopyStyle(other.m_palettes.ErrorStandard)
+      m_palettes.ErrorSelected = CopyStyle(other.m_palettes.ErrorSelected)
     End Sub
+
+    ''' <summary>
+    ''' Palette styles are mutable, so the copy gets its own instances.
+    ''' </summary>
+    Private Shared Function CopyStyle(ByVal style As GH_PaletteStyle) As GH_PaletteStyle
+      If style Is Nothing Then Return Nothing
+      Return New GH_PaletteStyle(style.Fill, style.Edge, style.Text)
+    End Function
 
     Public ReadOnly Property BackGround() As GH_BackgroundSettings
       Get
