@@ -222,6 +222,7 @@ Namespace Grasshopper.GUI.Widgets
       Next
       ' Restore the viewport transform for the drawing that follows.
       Canvas.Graphics.Transform = TR
+      TR.Dispose()
     End Sub
 
   End Class
