@@ -74,7 +74,7 @@ Public Module GH_ExtrusionGetter
         go.AddOption("Mode", "Copy")
       End If
 
-      go.GeometryFilter = ObjectType.Extrusion Or ObjectType.Surface
+      go.GeometryFilter = ObjectType.Extrusion
 
       Dim res As GetResult = go.GetMultiple(1, 0)
 
