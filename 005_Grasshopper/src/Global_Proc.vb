@@ -186,8 +186,8 @@ Public Module GH_VectorGetter
         Dim rc As Rhino.Input.GetResult = vgetter.Get()
 
         If rc = Rhino.Input.GetResult.Point Then
-          list_of_vecs.Add(New GH_Vector(vgetter.m_line.Direction))
-          preview_util.AddVector(vgetter.m_line)
+          list_of_vecs.Add(New GH_Vector(vgetter.Point() - vgetter.m_base))
+          preview_util.AddVector(New Rhino.Geometry.Line(vgetter.m_base, vgetter.Point()))
           preview_util.Redraw()
 
         ElseIf rc = Rhino.Input.GetResult.Option Then
