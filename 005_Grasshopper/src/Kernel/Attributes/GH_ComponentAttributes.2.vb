@@ -47,14 +47,15 @@ Namespace Grasshopper.Kernel.Attributes
     ''' </summary>
     ''' <param name="attributes"></param>
     Public Overrides Sub AppendToAttributeTree(ByVal attributes As List(Of IGH_Attributes))
+      Dim firstNew As Integer = attributes.Count
       MyBase.AppendToAttributeTree(attributes)
 
 
-      ' Walks the whole list, including items that were there before the base call, and makes this
+      ' Walks only the items added by the base call, and makes this
       ' component the parent of every linked parameter attribute. The base call must come first so
       ' its additions are included.
-      For Each attribute As IGH_Attributes In attributes
-        Dim ghpa As Grasshopper.Kernel.Attributes.GH_LinkedParamAttributes = TryCast(attribute, Grasshopper.Kernel.Attributes.GH_LinkedParamAttributes)
+      For index As Integer = firstNew To attributes.Count - 1
+        Dim ghpa As Grasshopper.Kernel.Attributes.GH_LinkedParamAttributes = TryCast(attributes(index), Grasshopper.Kernel.Attributes.GH_LinkedParamAttributes)
         If ghpa IsNot Nothing Then
           ghpa.Parent = Me
         End If
