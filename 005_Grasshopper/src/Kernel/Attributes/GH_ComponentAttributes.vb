@@ -395,7 +395,6 @@ Namespace Grasshopper.Kernel.Attributes
                       Dim proxy As IGH_Param = m_varParamCast.CreateParameter(GH_ParameterSide.Output, _ins.Index)
                       If (proxy IsNot Nothing) Then
                         proxy.WireDisplay = ImpliedParameterWireStyle(_ins.Side, _ins.Index)
-                        Owner.RecordUndoEvent("Insert Parameter")
                         Owner.Params.RegisterOutputParam(proxy, _ins.Index)
                         m_varParamCast.VariableParameterMaintenance()
                         Owner.Params.OnParametersChanged()
