@@ -75,7 +75,12 @@ Namespace Grasshopper.Kernel.Attributes
     Protected Overrides Sub ExpireLayout_Internal()
       r_outlinebox = Nothing
       r_compbox = Nothing
-      If r_customshapes IsNot Nothing Then r_customshapes.Clear()
+      If r_customshapes IsNot Nothing Then
+        For Each gp As GraphicsPath In r_customshapes
+          gp.Dispose()
+        Next
+        r_customshapes.Clear()
+      End If
     End Sub
 
     ''' <summary>
