@@ -1,4 +1,5 @@
 Imports System.Drawing
+Imports System.Drawing.Imaging
 Imports System.IO
 Imports System.Runtime.Caching
 Imports System.Security.Cryptography
@@ -93,6 +94,19 @@ Friend Class GH_ComponentCache
     Private Sub New(sw As StreamWriter)
       _streamwriter = sw
     End Sub
+
+    Private Shared Function BitmapText(bmp As Bitmap) As String
+      If bmp Is Nothing Then Return ""
+      Using ms = New MemoryStream()
+        bmp.Save(ms, ImageFormat.Png)
+        Return Convert.ToBase64String(ms.ToArray())
+      End Using
+    End Function
+
+    Private Shared Function DoubleArrayText(values() As Double) As String
+      If values Is Nothing Then Return ""
+      Return String.Join(",", Array.ConvertAll(Of Double, String)(values, Function(d) d.ToString("R", System.Globalization.CultureInfo.InvariantCulture)))
+    End Function
 
     Public ReadOnly Property Archive As GH_Archive Implements GH_IWriter.Archive
       Get
@@ -350,35 +364,35 @@ Friend Class GH_ComponentCache
 
     Public Sub SetDrawingBitmap(item_name As String, item_value As Bitmap) Implements GH_IWriter.SetDrawingBitmap
       _streamwriter.Write(item_name)
-      _streamwriter.Write(item_value)
+      _streamwriter.Write(BitmapText(item_value))
     End Sub
 
     Public Sub SetDrawingBitmap(item_name As String, item_index As Integer, item_value As Bitmap) Implements GH_IWriter.SetDrawingBitmap
       _streamwriter.Write(item_name)
       _streamwriter.Write(item_index)
-      _streamwriter.Write(item_value)
+      _streamwriter.Write(BitmapText(item_value))
     End Sub
 
     Public Sub SetByteArray(item_name As String, item_value() As Byte) Implements GH_IWriter.SetByteArray
       _streamwriter.Write(item_name)
-      _streamwriter.Write(CObj(item_value))
+      _streamwriter.Write(If(item_value Is Nothing, "", Convert.ToBase64String(item_value)))
     End Sub
 
     Public Sub SetByteArray(item_name As String, item_index As Integer, item_value() As Byte) Implements GH_IWriter.SetByteArray
       _streamwriter.Write(item_name)
       _streamwriter.Write(item_index)
-      _streamwriter.Write(CObj(item_value))
+      _streamwriter.Write(If(item_value Is Nothing, "", Convert.ToBase64String(item_value)))
     End Sub
 
     Public Sub SetDoubleArray(item_name As String, item_value() As Double) Implements GH_IWriter.SetDoubleArray
       _streamwriter.Write(item_name)
-      _streamwriter.Write(CObj(item_value))
+      _streamwriter.Write(DoubleArrayText(item_value))
     End Sub
 
     Public Sub SetDoubleArray(item_name As String, item_index As Integer, item_value() As Double) Implements GH_IWriter.SetDoubleArray
       _streamwriter.Write(item_name)
       _streamwriter.Write(item_index)
-      _streamwriter.Write(CObj(item_value))
+      _streamwriter.Write(DoubleArrayText(item_value))
     End Sub
 
     Public Sub SetPoint2D(item_name As String, item_value As GH_Point2D) Implements GH_IWriter.SetPoint2D
@@ -582,7 +596,7 @@ Friend Class GH_ComponentCache
   ''' <summary>
   ''' The key is the document hash followed by the input hash. When both succeed that is 24 + 24 =
   ''' 48 characters, and with the 36-character instance GUID prefix the stored key is 84 characters.
-  ''' A Nothing part contributes no characters.
+  ''' If either part is Nothing the key is Nothing, and nothing is read from or written to the cache.
   ''' </summary>
   Public Function CacheKey(doc As GH_Document, inputParams As List(Of IGH_Param)) As String
     Dim clusterKey As String = _storedDocHash.Item2
@@ -594,12 +608,15 @@ Friend Class GH_ComponentCache
       _storedDocHash = New Tuple(Of Guid, String)(doc.DocumentID, clusterKey)
     End If
 
-    Return clusterKey + CacheKeyForInput(inputParams)
+    Dim inputKey As String = CacheKeyForInput(inputParams)
+    If clusterKey Is Nothing OrElse inputKey Is Nothing Then Return Nothing
+    Return clusterKey + inputKey
   End Function
 
   Public Function GetCachedOutput(cacheKey As String) As List(Of GH_Structure(Of IGH_Goo))
     ' Returns Nothing on a miss, after the entry was evicted, or when the stored object is not a
     ' list of the expected type.
+    If cacheKey Is Nothing Then Return Nothing
     Dim cachedOutput = TryCast(MemoryCache.Default.Get(_instanceId + cacheKey), List(Of GH_Structure(Of IGH_Goo)))
 
     If cachedOutput IsNot Nothing Then
@@ -623,6 +640,7 @@ Friend Class GH_ComponentCache
   ''' by the cache. Set replaces any earlier entry under the same key.
   ''' </summary>
   Public Sub SetCachedOutput(cacheKey As String, dataToCache As List(Of GH_Structure(Of IGH_Goo)))
+    If cacheKey Is Nothing Then Return
     ' ARGG!!! NEED TO SHALLOW DUPLICATE!!!
     Dim shallowDuplicatesOfOutputData As New List(Of GH_Structure(Of IGH_Goo))(dataToCache)
     For i As Integer = 0 To shallowDuplicatesOfOutputData.Count - 1
