@@ -186,7 +186,7 @@ Public Class EH_ReadFileComponent
   End Sub
 
   Private Sub Menu_ParserClicked(ByVal sender As Object, ByVal e As EventArgs)
-    Dim editor As EH_SourceCodeEditor = New EH_SourceCodeEditor()
+    Using editor As EH_SourceCodeEditor = New EH_SourceCodeEditor()
     editor.SetVBParser()
     editor.RegisterDefaultAssemblies()
 
@@ -229,6 +229,7 @@ Public Class EH_ReadFileComponent
 
       ExpireSolution(True)
     End If
+    End Using
   End Sub
 #End Region
 
