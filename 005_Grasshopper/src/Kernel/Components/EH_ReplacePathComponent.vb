@@ -158,8 +158,11 @@ Namespace Grasshopper.Kernel.Components
       Dim ms As List(Of EH_Pattern) = Nothing
       Dim ps As List(Of EH_Path) = Nothing
       If Not GetMasksAndPaths(DA, ms, ps) Then Exit Sub
-      ' This adds an error message only. The solve is not stopped here.
-      If ms.Count <> ps.Count Then AddRuntimeMessage(EH_RuntimeMessageLevel.Error, "Path search/replace requires equal numbers of search masks and paths.")
+      ' This adds an error message and stops the solve.
+      If ms.Count <> ps.Count Then
+        AddRuntimeMessage(EH_RuntimeMessageLevel.Error, "Path search/replace requires equal numbers of search masks and paths.")
+        Exit Sub
+      End If
 
       '-- Start processing
       DA.DisableGapLogic()
