@@ -159,12 +159,14 @@ Namespace Grasshopper.Kernel.Components
       dst.Clear()
       dst.MergeStructure(src)
 
+      Dim gmode As GH_GraftMode = GH_GraftMode.None
+      If Not Strip Then gmode = GH_GraftMode.GraftNullItems
+
       ' Paths are enumerated from src while dst is grafted, so changing dst does not disturb the
       ' enumeration.
       For Each path As Grasshopper.Kernel.Data.GH_Path In src.Paths
-        ' Each path is grafted with GH_GraftMode.None, so neither GraftNullItems nor
-        ' GraftEmptyLists is set.
-        dst.Graft(GH_GraftMode.None, path)
+        ' Null items are grafted only when Strip is False. GraftEmptyLists is never set.
+        dst.Graft(gmode, path)
       Next
     End Sub
 
