@@ -55,8 +55,10 @@ Namespace Grasshopper.Kernel.Components
       If ro Is Nothing Then Return Guid.Empty
 
       'Add to document materials
-      ro.RenderMaterial = AddOrUseMaterial(doc, Material)
-      ro.CommitChanges()
+      If Material IsNot Nothing Then
+        ro.RenderMaterial = AddOrUseMaterial(doc, Material)
+        ro.CommitChanges()
+      End If
 
       Return id
 
