@@ -84,6 +84,7 @@ Namespace Grasshopper.Kernel.Components
       Dim objs As GrasshopperSDK.DataDamComponent = TryCast(Owner, GrasshopperSDK.DataDamComponent)
       ' Item(0) needs at least one active object on the active canvas. Tooltips appear only when
       ' that first object is a data dam of any kind.
+      If Grasshopper.Instances.ActiveCanvas.ActiveObjects.Count = 0 Then Return
       Dim active_object_ As GH_DocumentObject = Grasshopper.Instances.ActiveCanvas.ActiveObjects.Item(0)
 
       Dim CNX = TryCast(active_object_, GrasshopperSDK.DataDamComponent)
@@ -126,6 +127,7 @@ Namespace Grasshopper.Kernel.Components
 
       If channel = GH_CanvasChannel.Objects Then
 
+        If Grasshopper.Instances.ActiveCanvas.ActiveObjects.Count = 0 Then Return
         Dim active_object_ As GH_DocumentObject = Grasshopper.Instances.ActiveCanvas.ActiveObjects.Item(0)
 
         Dim cx = TryCast(active_object_, GrasshopperSDK.DataDamComponent)
@@ -133,15 +135,17 @@ Namespace Grasshopper.Kernel.Components
 
           Dim objs As GrasshopperSDK.DataDamComponent = TryCast(Owner, GrasshopperSDK.DataDamComponent)
 
-          If objs.DamOpen = False Then
-            ' A new Font is created for each button on each render. The labels follow the same
-            ' state mapping as the tooltips.
-            GH_Capsule.RenderEngine.RenderButton(graphics, m_viewf, "Open", New Font("Arial", 10), Color.Black, Color.FromArgb(super_color), Color.FromArgb(subtle_color), 2, 2)
-            GH_Capsule.RenderEngine.RenderButton(graphics, m_viewb, "Close", New Font("Arial", 10), Color.Black, Color.FromArgb(super_color), Color.FromArgb(subtle_color), 2, 2)
-          Else
-            GH_Capsule.RenderEngine.RenderButton(graphics, m_viewf, "Close", New Font("Arial", 10), Color.Black, Color.FromArgb(super_color), Color.FromArgb(subtle_color), 2, 2)
-            GH_Capsule.RenderEngine.RenderButton(graphics, m_viewb, "New Value", New Font("Arial", 10), Color.Black, Color.FromArgb(super_color), Color.FromArgb(subtle_color), 2, 2)
-          End If
+          Using button_font As New Font("Arial", 10)
+            If objs.DamOpen = False Then
+              ' One Font is created per render, shared by both buttons and then disposed. The labels
+              ' follow the same state mapping as the tooltips.
+              GH_Capsule.RenderEngine.RenderButton(graphics, m_viewf, "Open", button_font, Color.Black, Color.FromArgb(super_color), Color.FromArgb(subtle_color), 2, 2)
+              GH_Capsule.RenderEngine.RenderButton(graphics, m_viewb, "Close", button_font, Color.Black, Color.FromArgb(super_color), Color.FromArgb(subtle_color), 2, 2)
+            Else
+              GH_Capsule.RenderEngine.RenderButton(graphics, m_viewf, "Close", button_font, Color.Black, Color.FromArgb(super_color), Color.FromArgb(subtle_color), 2, 2)
+              GH_Capsule.RenderEngine.RenderButton(graphics, m_viewb, "New Value", button_font, Color.Black, Color.FromArgb(super_color), Color.FromArgb(subtle_color), 2, 2)
+            End If
+          End Using
         End If
       End If
 
