@@ -302,6 +302,7 @@ Namespace Grasshopper.Kernel.Components
       If (Mode <> BufferMode.Never) Then
         RecordUndoEvent("Buffer Mode Change")
         Mode = BufferMode.Never
+        DestroyTimer()
       End If
     End Sub
 #End Region
@@ -395,7 +396,13 @@ Namespace Grasshopper.Kernel.Components
     ''' returns if the editor is gone, and otherwise marshals the expiry onto the UI thread.
     ''' </summary>
     Private Sub TimerCallback(ByVal state As Object)
-      DisableTimer()
+      Dim timer As Threading.Timer = TryCast(state, Threading.Timer)
+      If (timer Is Nothing) Then Return
+      Try
+        timer.Change(-1, -1)
+      Catch ex As System.ObjectDisposedException
+        Return
+      End Try
       If (Instances.DocumentEditor Is Nothing) Then Return
       If (Instances.DocumentEditor.IsDisposed) Then Return
       Eto.Forms.Application.Instance.Invoke(New Action(AddressOf TimerCallbackThreadSafe))
