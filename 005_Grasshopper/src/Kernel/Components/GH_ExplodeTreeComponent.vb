@@ -75,8 +75,13 @@ Namespace Grasshopper.Kernel.Components
       If DA.Iteration > 0 Then Return
 
       Dim tree As GH_Structure(Of IGH_Goo) = Params.Input(0).VolatileData
-      ' An empty or missing tree ends the solve before any output is touched.
-      If tree Is Nothing OrElse tree.IsEmpty Then Return
+      ' An empty or missing tree marks every output as empty and ends the solve.
+      If tree Is Nothing OrElse tree.IsEmpty Then
+        For i = 0 To Params.Output.Count - 1
+          Params.Output(i).NickName = "{ }"
+        Next
+        Return
+      End If
 
       If tree.PathCount > Params.Output.Count Then
         AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Tree contains more branches than this component has output parameters.")
