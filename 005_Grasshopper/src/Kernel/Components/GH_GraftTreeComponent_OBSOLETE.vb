@@ -56,10 +56,14 @@ Namespace Grasshopper.Kernel.Components
         O.MergeStructure(T)
 
         ' Iterates the input's paths, not O's, because grafting changes O's paths while the loop
-        ' runs. Each path is grafted with no mode flags, so {0;1} holding 3 items becomes {0;1;0},
-        ' {0;1;1} and {0;1;2}.
+        ' runs. Null items get their own branches unless Strip is set, so {0;1} holding 3 items
+        ' becomes {0;1;0}, {0;1;1} and {0;1;2}.
         For Each Path As GH_Path In T.Paths
-          O.Graft(GH_GraftMode.None, Path)
+          If strip Then
+            O.Graft(GH_GraftMode.None, Path)
+          Else
+            O.Graft(GH_GraftMode.GraftNullItems, Path)
+          End If
         Next
       End If
     End Sub
