@@ -218,7 +218,7 @@ Namespace Grasshopper.Kernel.Components
     Protected Overrides Sub Render(ByVal canvas As GH_Canvas, ByVal graphics As Graphics, ByVal channel As GH_CanvasChannel)
       If channel <> GH_CanvasChannel.Objects Then Exit Sub
 
-      GH_GdiCommon.DrawPlaceholderLine(graphics, "?")
+      GH_GdiCommon.DrawPlaceholderLine(graphics, m_bounds)
       ' The three-argument FromArgb is plain RGB, so this grey is fully opaque, unlike the
       ' alpha-180 input and output tints.
       GH_GdiCommon.DrawGripItem(graphics, m_innerBounds, Color.FromArgb(180, 180, 180))
