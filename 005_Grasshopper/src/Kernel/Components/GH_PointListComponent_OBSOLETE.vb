@@ -172,10 +172,11 @@ Namespace Grasshopper.Kernel.Components
 
         ' The first box seeds m_box and later boxes are unioned into it. If the first list has no
         ' valid points, m_box stays Nothing and the next list seeds it.
+        Dim nBox As OnBoundingBox = nList.BoundingBox()
         If m_box Is Nothing Then
-          m_box = nList.BoundingBox()
-        Else
-          m_box.Union(nList.BoundingBox())
+          m_box = nBox
+        ElseIf Not nBox Is Nothing Then
+          m_box.Union(nBox)
         End If
       End Sub
       Public Sub ClearLists()
