@@ -396,7 +396,7 @@ Namespace Grasshopper.Kernel.Components
         Next
       End If
 
-      If results.CompiledAssembly Is Nothing Then Return Nothing
+      If results.Errors.HasErrors OrElse results.CompiledAssembly Is Nothing Then Return Nothing
 
       Dim targetType = GetType(GH_LineParser)
       For Each parsertype As Type In results.CompiledAssembly.GetExportedTypes()
@@ -427,6 +427,7 @@ Namespace Grasshopper.Kernel.Components
 
     Public Overloads Overrides Function Write(writer As GH_IWriter) As Boolean
       Dim cw As GH_IWriter = writer.CreateChunk("UserCode")
+      If Me.ParserCode Is Nothing Then Me.ParserCode = GH_ParserCode.CreateDefaultCode()
       Me.ParserCode.Write(cw)
 
       writer.SetBoolean("PerLineParse", Me.PerLineParse)
