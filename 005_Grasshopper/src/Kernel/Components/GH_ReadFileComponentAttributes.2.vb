@@ -31,8 +31,9 @@ Namespace Grasshopper.Kernel.Components
       If Not Me.Bounds.Contains(e.CanvasLocation) Then Return GH_ObjectResponse.Ignore
       Dim textFileComponent = TryCast(Owner, GrasshopperSDK.ReadFileComponent)
       If textFileComponent IsNot Nothing Then
-        Dim form = New GH_ReadTextfile(New GH_Path(textFileComponent.ReadFilePath))
-        Dim result = form.ShowDialog
+        Using form = New GH_ReadTextfile(New GH_Path(textFileComponent.ReadFilePath))
+          Dim result = form.ShowDialog
+        End Using
         Return GH_ObjectResponse.Handled
       End If
       Return GH_ObjectResponse.Handled
