@@ -152,6 +152,7 @@ Namespace Grasshopper.Kernel.Components
 
       If masks.Count <> paths.Count Then
         Me.AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Path search/replace requires equal numbers of search masks and paths.")
+        Return
       End If
 
       ' The source tree is read whole from VolatileData and the output is appended to directly, so
