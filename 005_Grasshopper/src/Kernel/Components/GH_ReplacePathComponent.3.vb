@@ -174,9 +174,10 @@ Namespace Grasshopper.Kernel.Components
         Return
       End If
 
-      ' The count check only adds an error message; the solve goes on to the steps below.
+      ' The count check adds an error message and stops the solve.
       If masks.Count <> paths.Count Then
         AddRuntimeMessage(GH_RuntimeMessageLevel.[Error], "Path search/replace requires equal numbers of search masks and paths.")
+        Return
       End If
 
 
