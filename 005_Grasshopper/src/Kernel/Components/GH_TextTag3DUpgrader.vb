@@ -44,7 +44,7 @@ Namespace Grasshopper.Kernel.Components
         Dim justificationParam As IGH_Param = newInstance.Params.Input(4)
 
         ' Unregister JUSTIFICATION parameter
-        newInstance.Params.UnregisterOutputParameter(justificationParam, True)
+        newInstance.Params.UnregisterInputParameter(justificationParam, True)
 
         ' Swap old component with new instance
         Dim swappedInstance As IGH_Component = GH_UpgradeUtil.SwapComponents(oldInstance, UpgradeTo)
