@@ -528,7 +528,7 @@ Namespace Grasshopper.Kernel.Data
       Dim pen As New Pen(colour, thickness)
       pen.StartCap = Drawing2D.LineCap.RoundAnchor
       pen.EndCap = Drawing2D.LineCap.RoundAnchor
-      If key < 0.001 Then Return
+      If key < 0.001 Then pen.Dispose() : Return
 
       Dim box As RectangleF = e.RadialBox(Convert.ToSingle(key))
       Dim a As Integer = 20
@@ -632,8 +632,10 @@ Namespace Grasshopper.Kernel.Data
       col_pen_b.Dispose()
 
       G.TextRenderingHint = EH_TextRenderingConstants.EH_ClearType
-      G.DrawString(txt, font, New SolidBrush(color_fg), _
+      Dim brush As New SolidBrush(color_fg)
+      G.DrawString(txt, font, brush, _
         anchor.X - 0.5F * txt_size.Width, anchor.Y - 0.5F * txt_size.Height)
+      brush.Dispose()
     End Sub
 
     ''' <summary>
