@@ -514,7 +514,7 @@ Namespace Grasshopper.Kernel.Data
             Me.m_S(Me.m_S.Count - 1).Add(e)
         End Sub
 
-        Default Private ReadOnly Property StartsWith(ByVal type As EH_PatternType) As Boolean
+        Private ReadOnly Property StartsWith(ByVal type As EH_PatternType) As Boolean
             Get
                 If (Me.m_S.Count = 0) Then Return False
                 Return (Me.m_S(0)(0).Type = type)
