@@ -507,7 +507,10 @@ Namespace Grasshopper.Kernel.Data
       pen.StartCap = LineCap.RoundAnchor
       pen.EndCap = LineCap.RoundAnchor
 
-      If key < 0.001 Then Return
+      If key < 0.001 Then
+        pen.Dispose()
+        Return
+      End If
       Dim edge As Single = Convert.ToSingle(key)
       Dim box As RectangleF = e.RadialBox(edge)
       Dim shave_degrees As Integer = 20
@@ -580,7 +583,9 @@ Namespace Grasshopper.Kernel.Data
       Dim tagsize As SizeF = G.MeasureString(tag, font)
       ' Elements(0) is the transform's X scale, so the border adds a fixed 2 device pixels of
       ' width at any zoom.
-      Dim pen_fg As New Pen(color_fg, tagsize.Height + 2.0F / G.Transform.Elements(0))
+      Dim xform As Matrix = G.Transform
+      Dim pen_fg As New Pen(color_fg, tagsize.Height + 2.0F / xform.Elements(0))
+      xform.Dispose()
       Dim pen_bg As New Pen(color_bg, tagsize.Height)
       pen_fg.StartCap = LineCap.Round
       pen_fg.EndCap = LineCap.Round
@@ -593,7 +598,9 @@ Namespace Grasshopper.Kernel.Data
       pen_bg.Dispose()
 
       G.TextRenderingHint = GUI.GH_TextRenderingConstants.GH_CrispText
-      G.DrawString(tag, font, New SolidBrush(color_fg), anchor.X - 0.5F * tagsize.Width, anchor.Y - 0.5F * tagsize.Height)
+      Dim bru_fg As New SolidBrush(color_fg)
+      G.DrawString(tag, font, bru_fg, anchor.X - 0.5F * tagsize.Width, anchor.Y - 0.5F * tagsize.Height)
+      bru_fg.Dispose()
     End Sub
 
     Protected Function BG_Colour() As Color
