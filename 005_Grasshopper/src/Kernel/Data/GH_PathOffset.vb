@@ -138,7 +138,7 @@ Namespace Grasshopper.Kernel.Data
       If path.Length <> m_path_shift.Count Then Return False
 
       rel_path = New GH_Path(path)
-      rel_index += m_item_shift
+      rel_index = index + m_item_shift
 
       For q As Integer = 0 To rel_path.Length - 1
         rel_path(q) += m_path_shift(q)
