@@ -423,10 +423,13 @@ Namespace Grasshopper.Kernel.Data
       End If
     End Function
     Private Function ParseRange(ByVal seg As String, ByVal b_invert As Boolean, ByRef msg As String) As GH_PatternElement
-      ' Empty pieces are dropped, so exactly two bounds must remain. The MIN and MAX keywords
+      ' The first '-' after the first character separates the bounds, so either bound may be
+      ' negative, and exactly two non-empty bounds must remain. The MIN and MAX keywords
       ' stand for the integer limits.
-      Dim stuff() As String = seg.Split(New Char() {"-"c}, StringSplitOptions.RemoveEmptyEntries)
-      If (stuff.Length <> 2) Then
+      Dim cut As Integer = seg.IndexOf("-"c, 1)
+      Dim stuff() As String = New String() {}
+      If (cut > 0) Then stuff = New String() {seg.Substring(0, cut), seg.Substring(cut + 1)}
+      If (stuff.Length <> 2) OrElse (stuff(0).Length = 0) OrElse (stuff(1).Length = 0) Then
         msg = "A Range must be defined by two integers: [A-B]"
         Return Nothing
       End If
