@@ -339,7 +339,7 @@ Namespace Grasshopper.Kernel.Data
       If [operators] Is Nothing Then Throw New ArgumentNullException("operators")
 
       For Each R As IGH_Rule In fragments
-        If R Is Nothing AndAlso fragments Is Nothing Then
+        If R Is Nothing Then
           Throw New ArgumentNullException("fragment in fragments")
         End If
 
