@@ -1410,14 +1410,14 @@ Namespace Grasshopper.Kernel.Data
     ''' <returns>True on success; False on failure.</returns>
     Public Function Read(reader As GH_IO.Serialization.GH_IReader) As Boolean Implements GH_IO.GH_ISerializable.Read
       ' The structure is cleared first, so an early False return leaves it empty. An empty
-      ' structure writes Count 0, which Read treats as failure.
+      ' structure writes Count 0, which Read accepts as an empty tree.
       m_data.Clear()
 
       Dim n_branches As Integer = 0
       If Not reader.TryGetInt32("Count", n_branches) Then Return False
       ' A branch chunk that is missing, or whose path is empty or unparsable, is skipped without
       ' failing the whole read.
-      If n_branches <= 0 Then Return False
+      If n_branches <= 0 Then Return True
 
       Dim tt As Type = GetType(T)
       ' tt stays set only for a concrete T. In that case every item is created as T and any stored
