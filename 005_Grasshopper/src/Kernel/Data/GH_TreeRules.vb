@@ -695,7 +695,9 @@ Namespace Grasshopper.Kernel.Data
       End If
 
       Dim number As Integer = -1
-      If TryParseNumber(text, number) AndAlso number < 0 Then
+      If Not TryParseNumber(text, number) Then
+        Throw New RuleException("Rule notation demands the use of numerals: {0}", text)
+      ElseIf number < 0 Then
         Throw New RuleException("Rule notation demands positive integers: {0}", text)
       End If
 
