@@ -190,7 +190,7 @@ Namespace Grasshopper.Kernel
         Return New Grasshopper.Kernel.Types.EH_Curve(CType([in].Object.Attributes, IOn3dmObjectAttributes).m_uuid)
       ElseIf (objrefGeometryType = IRhinoObject.GEOMETRY_TYPE.surface_object) Then
         Return New Grasshopper.Kernel.Types.EH_Surface(CType([in].Object.Attributes, IOn3dmObjectAttributes).m_uuid)
-      ElseIf (objrefGeometryType = IRhinoObject.GEOMETRY_TYPE.polysrf_filter) Then
+      ElseIf (objrefGeometryType = IRhinoObject.GEOMETRY_TYPE.brep_object) Then
         Return New Grasshopper.Kernel.Types.EH_Brep(CType([in].Object.Attributes, IOn3dmObjectAttributes).m_uuid)
       End If
       Return Nothing
@@ -1659,7 +1659,7 @@ Namespace Grasshopper.Kernel
       End If
 
       Dim circle As IOnCircle = EH_Convert.ToOnCircle_Primary(data)
-      If circle IsNot Nothing Then
+      If circle IsNot Nothing AndAlso Not TypeOf data Is IOnArc Then
         Return New OnInterval(0, 2 * Math.PI)
       End If
 
@@ -1823,7 +1823,7 @@ Namespace Grasshopper.Kernel
       If data Is Nothing Then Return Nothing
 
       Dim circle As IOnCircle = EH_Convert.ToOnCircle_Primary(data)
-      If circle IsNot Nothing Then Return New OnArc(circle, New OnInterval(0, 2 * Math.PI))
+      If circle IsNot Nothing AndAlso Not TypeOf data Is IOnArc Then Return New OnArc(circle, New OnInterval(0, 2 * Math.PI))
 
       Dim curve As IOnCurve = ToOnCurve(data, EH_Conversion.Both)
       If curve IsNot Nothing Then
@@ -2403,9 +2403,13 @@ Namespace Grasshopper.Kernel
       Dim d1 As Double
       If ToDouble_Primary(data, d1) Then
         ' Convert.ToInt32 throws OverflowException for NaN or values outside the Int32 range, and
-        ' this call is outside the Try below.
-        destination = Convert.ToInt32(d1)
-        Return True
+        ' that case gives False.
+        Try
+          destination = Convert.ToInt32(d1)
+          Return True
+        Catch ex As OverflowException
+          Return False
+        End Try
       End If
 
       Dim tmp0 As Boolean
@@ -2441,8 +2445,12 @@ Namespace Grasshopper.Kernel
       ' then rounded.
       Dim tmp1 As Double
       If EH_Convert.ToDouble_Secondary(data, tmp1) Then
-        destination = Convert.ToInt32(tmp1)
-        Return True
+        Try
+          destination = Convert.ToInt32(tmp1)
+          Return True
+        Catch ex As OverflowException
+          Return False
+        End Try
       End If
 
       Try
@@ -2628,7 +2636,7 @@ Namespace Grasshopper.Kernel
       Else
         ' Without separators, the original text is looked up as a colour name, such as Red.
         Dim Named As System.Drawing.Color = Color.FromName(S)
-        If Named.IsNamedColor OrElse Named.IsKnownColor OrElse Named.IsSystemColor Then
+        If Named.IsKnownColor Then
           col = Named
           Return True
         End If
@@ -2811,7 +2819,7 @@ Namespace Grasshopper.Kernel
 
       If DateTime.TryParse(str, System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat, Styles, destination) Then Return True
       If DateTime.TryParse(str, System.Globalization.CultureInfo.CreateSpecificCulture("en-US"), Styles, destination) Then Return True
-      If DateTime.TryParse(str, System.Globalization.CultureInfo.CreateSpecificCulture("en-UK"), Styles, destination) Then Return True
+      If DateTime.TryParse(str, System.Globalization.CultureInfo.CreateSpecificCulture("en-GB"), Styles, destination) Then Return True
 
       Return False
     End Function
@@ -3013,7 +3021,7 @@ Namespace Grasshopper.Kernel
             lastStart = Pos + 1
             Continue Do
 
-          ElseIf Pos < str.Length - 1 AndAlso Char.IsLetter(str(Pos + 1)) Then
+          ElseIf Pos + tag.Length < str.Length AndAlso Char.IsLetter(str(Pos + tag.Length)) Then
             lastStart = Pos + 1
             Continue Do
 
