@@ -373,6 +373,7 @@ Namespace Grasshopper.Kernel
             AddHandler item.NickNameChanged, AddressOf Menu_NickNameChanged
             AddHandler item.IconModeChanged, AddressOf Menu_IconModeChanged
             AddHandler item.NickNameChangeAccepted, AddressOf Menu_NickNameChangeAccepted
+            AddHandler item.NickNameChangeCancelled, AddressOf Menu_NickNameChangeCancelled
 
             Dim host As New System.Windows.Forms.ToolStripControlHost(item)
             host.BackColor = System.Drawing.Color.White
