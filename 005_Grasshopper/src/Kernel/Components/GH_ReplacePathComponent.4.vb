@@ -153,9 +153,10 @@ Namespace Grasshopper.Kernel.Components
       Dim paths As List(Of GH_Path) = Nothing
       If Not GetMasksAndPaths(DA, masks, paths) Then Exit Sub
 
-      ' This is reported as an error, but the solve is not stopped here.
+      ' This is reported as an error and stops the solve.
       If masks.Count <> paths.Count Then
         AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Path search/replace requires equal numbers of search masks and paths.")
+        Exit Sub
       End If
 
       ' The output tree is filled directly in one pass, so automatic gap filling is switched off.
