@@ -210,6 +210,11 @@ Public Class KernelJobsTests
     Resolve(document)
     Assert.NotEmpty(KernelTests.Messages(compare, GH_RuntimeMessageLevel.Error))
     Assert.True(compare.Params.Output(0).VolatileData.AllData(True).Count() = 0)
+
+    ' Two masks and one replacement path: that error alone, the solve stops there.
+    search.PersistentData.Append(New GH_String("{0;0}"), New GH_Path(0))
+    Resolve(document)
+    Assert.Equal("Path search/replace requires equal numbers of search masks and paths.", KernelTests.Messages(replace, GH_RuntimeMessageLevel.Error))
   End Sub
 
   <Fact>
