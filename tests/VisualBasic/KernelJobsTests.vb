@@ -800,6 +800,18 @@ Public Class KernelJobsHostTests
     Dim geometry As Param_Geometry = DirectCast(s_server.EmitObject(New Param_Geometry().ComponentGuid), Param_Geometry)
     document.AddObject(geometry, False)
 
+    ' A vector typed at the prompt runs from the base point (the origin) to the typed point.
+    Dim vectors As Param_Vector = DirectCast(s_server.EmitObject(New Param_Vector().ComponentGuid), Param_Vector)
+    document.AddObject(vectors, False)
+    Dim typed As IO.TextReader = Console.In
+    Console.SetIn(New IO.StringReader("3,4,0" & vbLf & vbLf))
+    Try
+      Click(vectors, "Set many Vectors")
+    Finally
+      Console.SetIn(typed)
+    End Try
+    Assert.Equal("3,4,0", DirectCast(vectors.PersistentData.AllData(True).Single(), GH_Vector).Value.ToString())
+
     ' The picks are the host's selected objects.
     host.Objects.Find(lineId).Select(True)
     Click(curves, "Set one Curve")
