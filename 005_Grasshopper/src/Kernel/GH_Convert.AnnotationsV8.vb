@@ -775,7 +775,7 @@ Namespace Grasshopper.Kernel
 				If TryParseDate(str, DateTimeFormatInfo.CurrentInfo, DateTimeStyles.None, destination) Then Return True
 				If TryParseDate(str, CultureInfo.CurrentCulture.DateTimeFormat, style, destination) Then Return True
 				If TryParseDate(str, CultureInfo.CreateSpecificCulture("en-US"), style, destination) Then Return True
-				If TryParseDate(str, CultureInfo.CreateSpecificCulture("en-UK"), style, destination) Then Return True
+				If TryParseDate(str, CultureInfo.CreateSpecificCulture("en-GB"), style, destination) Then Return True
 			Catch ex As Exception
 			End Try
 			Return False
