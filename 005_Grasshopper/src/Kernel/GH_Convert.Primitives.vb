@@ -499,7 +499,7 @@ Namespace Grasshopper.Kernel
       Else
         ' Without a comma, the text is tried as a colour name.
         Dim c As Color = Color.FromName(S)
-        If (c.IsNamedColor OrElse c.IsKnownColor OrElse c.IsSystemColor) Then
+        If (c.IsKnownColor) Then
           col = c
           Return True
         Else
