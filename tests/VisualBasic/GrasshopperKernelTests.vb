@@ -74,4 +74,13 @@ Public Class GrasshopperKernelTests
       If Directory.Exists(folder) Then Directory.Delete(folder, True)
     End Try
   End Sub
+
+  <Fact>
+  Public Sub EmptyTreeReadsBackFromItsChunk()
+    Dim chunk As New GH_LooseChunk("Tree")
+    Assert.True(New GH_Structure(Of Grasshopper.Kernel.Types.GH_Integer)().Write(chunk))
+    Dim tree As New GH_Structure(Of Grasshopper.Kernel.Types.GH_Integer)()
+    Assert.True(tree.Read(chunk))
+    Assert.True(tree.IsEmpty)
+  End Sub
 End Class
