@@ -83,4 +83,14 @@ Public Class GrasshopperKernelTests
     Assert.True(tree.Read(chunk))
     Assert.True(tree.IsEmpty)
   End Sub
+
+  <Fact>
+  Public Sub PathOffsetMovesTheGivenItemIndex()
+    Dim offset As GH_PathOffset = GH_PathOffset.ParseString("{1}[2]")
+    Dim moved As GH_Path = Nothing
+    Dim index As Integer
+    Assert.True(offset.OffsetPath(New GH_Path(0), 3, moved, index))
+    Assert.Equal("{1}", moved.ToString())
+    Assert.Equal(5, index)
+  End Sub
 End Class
