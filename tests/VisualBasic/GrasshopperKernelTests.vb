@@ -93,4 +93,13 @@ Public Class GrasshopperKernelTests
     Assert.Equal("{1}", moved.ToString())
     Assert.Equal(5, index)
   End Sub
+
+  <Fact>
+  Public Sub PatternWithNegativeRangeBoundReadsBack()
+    Dim pattern As New GH_Pattern()
+    Assert.True(pattern.FromString("<5"))
+    Dim again As New GH_Pattern()
+    Assert.True(again.FromString(pattern.ToString()))
+    Assert.Equal(pattern.ToString(), again.ToString())
+  End Sub
 End Class
