@@ -102,4 +102,11 @@ Public Class GrasshopperKernelTests
     Assert.True(again.FromString(pattern.ToString()))
     Assert.Equal(pattern.ToString(), again.ToString())
   End Sub
+
+  <Fact>
+  Public Sub TreeRuleWithNonNumeralIsRefused()
+    Dim message As String = Nothing
+    Assert.Null(GH_TreeRules.FromString("{2..5}", message))
+    Assert.False(String.IsNullOrEmpty(message))
+  End Sub
 End Class
