@@ -172,4 +172,12 @@ Public Class KernelTests
     Assert.Contains("Input parameter T failed to collect data", Messages(graft.Params.Input(0), GH_RuntimeMessageLevel.Warning))
     Assert.True(graft.Params.Output(0).VolatileData.IsEmpty)
   End Sub
+
+  <Fact>
+  Public Sub UnknownColourNameDoesNotConvert()
+    Dim colour As System.Drawing.Color
+    Assert.True(GH_Convert.ToColor(New GH_String("Red"), colour, GH_Conversion.Both))
+    Assert.Equal(System.Drawing.Color.Red.ToArgb(), colour.ToArgb())
+    Assert.False(GH_Convert.ToColor(New GH_String("banana"), colour, GH_Conversion.Both))
+  End Sub
 End Class
