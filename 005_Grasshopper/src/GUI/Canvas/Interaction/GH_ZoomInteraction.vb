@@ -48,7 +48,7 @@ Namespace Grasshopper.GUI.Canvas.Interaction
         _anchorY += srect.Height - 5
         y = srect.Bottom - 5
         Cursor.Position = New Drawing.Point(x, y)
-      ElseIf y >= srect.Bottom Then
+      ElseIf y >= srect.Bottom - 1 Then
         _wrapped = True
         _anchorY -= srect.Height - 5
         y = srect.Top + 5
