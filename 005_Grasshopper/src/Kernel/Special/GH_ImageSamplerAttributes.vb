@@ -59,7 +59,7 @@ Namespace Grasshopper.Kernel.Special
           End Using
 
           Dim box As Rectangle = GH_Convert.ToRectangle(ContentBox)
-          Using checker As New TextureBrush(My.Resources.Res_GUI.Alpha_Background_20x20, WrapMode.Tile)
+          Using tile As Bitmap = My.Resources.Res_GUI.Alpha_Background_20x20, checker As New TextureBrush(tile, WrapMode.Tile)
             checker.TranslateTransform(0.5F * (box.Left + box.Right), 0.5F * (box.Top + box.Bottom))
             checker.ScaleTransform(canvas.Viewport.ZoomInverse, canvas.Viewport.ZoomInverse)
             graphics.FillRectangle(checker, box)
