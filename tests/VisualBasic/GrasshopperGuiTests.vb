@@ -60,4 +60,14 @@ Public Class GrasshopperGuiTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub ADigitPreviewDraggedPastZeroCommitsWithItsNewSign()
+    ' Four digits with the point after two; dragging the units digit 0.7 up from -0.3 previews 1.3.
+    Dim number As New Grasshopper.GUI.Base.GH_DigitNumber(4, 2)
+    number.Value = -0.3D
+    number.AssignOffset(1, 0.7D)
+    number.Round()
+    Assert.Equal(1.3D, number.Value)
+  End Sub
+
 End Class
