@@ -70,4 +70,18 @@ Public Class GrasshopperGuiTests
     Assert.Equal(1.3D, number.Value)
   End Sub
 
+  <Fact>
+  Public Sub AFloatSliderWithEqualBoundsIsWidenedByOneStepUnderACommaCulture()
+    Dim oldCulture = Threading.Thread.CurrentThread.CurrentCulture
+    Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+    Try
+      Dim slider As New Grasshopper.GUI.Base.GH_SliderBase() With {.DecimalPlaces = 3, .Minimum = 5D, .Maximum = 5D}
+      slider.FixDomain()
+      Assert.Equal(5D, slider.Minimum)
+      Assert.Equal(5.001D, slider.Maximum)
+    Finally
+      Threading.Thread.CurrentThread.CurrentCulture = oldCulture
+    End Try
+  End Sub
+
 End Class
