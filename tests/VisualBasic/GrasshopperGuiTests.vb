@@ -84,4 +84,13 @@ Public Class GrasshopperGuiTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub AScrollBarStaysInsideARailShorterThanTheDisplay()
+    ' A quarter of the content shows, so the bar is a quarter of the 80 pixel rail.
+    Dim scroll As New Grasshopper.GUI.Base.GH_ScrollBarVerticalBase() With {.Display = 100, .Content = 400, .OffsetNormalised = 1}
+    Dim bar As RectangleF = scroll.ScrollBar(New RectangleF(0, 10, 12, 80))
+    Assert.Equal(20.0F, bar.Height)
+    Assert.Equal(90.0F, bar.Bottom)
+  End Sub
+
 End Class
