@@ -93,4 +93,11 @@ Public Class GrasshopperGuiTests
     Assert.Equal(90.0F, bar.Bottom)
   End Sub
 
+  <Fact>
+  Public Sub ANamedViewBringsATargetRightOfAndBelowTheRegionIntoIt()
+    Dim viewport As New Grasshopper.GUI.Canvas.GH_Viewport(New Point(0, 0), 1.0F)
+    Dim view As New Grasshopper.GUI.Canvas.GH_NamedView(viewport, New Rectangle(0, 0, 100, 100), New PointF(150, 130))
+    Assert.Equal(New PointF(-50, -30), view.Point)
+  End Sub
+
 End Class
