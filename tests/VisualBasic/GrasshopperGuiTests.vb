@@ -100,4 +100,13 @@ Public Class GrasshopperGuiTests
     Assert.Equal(New PointF(-50, -30), view.Point)
   End Sub
 
+  <Fact>
+  Public Sub ZoomingWithTargetAdjustmentKeepsTheControlCentreFixed()
+    Dim viewport As New Grasshopper.GUI.Canvas.GH_Viewport(New Point(10, 10), 1.0F) With {.Size = New Size(500, 500)}
+    viewport.ComputeProjection()
+    Dim centre As PointF = viewport.UnprojectPoint(viewport.ControlMidPoint)
+    viewport.Zoom(True) = 2.0F
+    Assert.Equal(viewport.ControlMidPoint, viewport.ProjectPoint(centre))
+  End Sub
+
 End Class
