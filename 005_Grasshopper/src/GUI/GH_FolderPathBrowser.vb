@@ -172,7 +172,7 @@ Namespace Grasshopper.GUI
     Private Function BrowseForFile() As System.Windows.Forms.DialogResult
       ' An open dialog only accepts existing files. A save dialog also allows a new name.
       If RequireExisting Then
-        Dim Browser As New OpenFileDialog
+        Using Browser As New OpenFileDialog
         Browser.Title = BrowseText
         Browser.Filter = Filter
 
@@ -191,8 +191,9 @@ Namespace Grasshopper.GUI
         Else
           Return System.Windows.Forms.DialogResult.Cancel
         End If
+        End Using
       Else
-        Dim Browser As New SaveFileDialog
+        Using Browser As New SaveFileDialog
         Browser.Title = BrowseText
         Browser.Filter = Filter
 
@@ -211,6 +212,7 @@ Namespace Grasshopper.GUI
         Else
           Return System.Windows.Forms.DialogResult.Cancel
         End If
+        End Using
       End If
     End Function
 
