@@ -124,7 +124,7 @@ Namespace Grasshopper.GUI
     Public Shared Function Create(ByVal sender As Control, ByRef pGraphics As BufferedGraphics, ByRef pBuffer As BufferedGraphicsContext, ByVal Region As Rectangle) As GH_DoubleBufferResult
       ' Cleared before validation, so a rejected region leaves pGraphics as Nothing while pBuffer
       ' keeps its old value.
-      If pGraphics IsNot Nothing Then pGraphics = Nothing
+      If pGraphics IsNot Nothing Then pGraphics.Dispose() : pGraphics = Nothing
       ' Areas under 2 pixels in either dimension are rejected before any allocation.
       If Region.Height < 2 Then Return GH_DoubleBufferResult.InvalidClientArea
       If Region.Width < 2 Then Return GH_DoubleBufferResult.InvalidClientArea
