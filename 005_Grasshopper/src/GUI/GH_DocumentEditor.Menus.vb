@@ -186,6 +186,9 @@ Namespace Grasshopper.GUI
           files.Add(name)
         Next
       End If
+      For Each tile As Global.Grasshopper.GUI.Canvas.GH_Canvas.GH_ImageTile In tiles
+        tile.image.Dispose()
+      Next
       Return files
     End Function
     Private Sub mnuPreferences_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuPreferences.Click
