@@ -617,7 +617,10 @@ Namespace Grasshopper.GUI
         ' Dividing by the horizontal zoom keeps the icon at its pixel size on screen. Example: at
         ' zoom 2, a 32px icon is drawn as 16 units. Nearest-neighbour sampling keeps its pixels
         ' sharp.
-        Dim trafo = 1.0F / g.Transform.Elements(0)
+        Dim trafo As Single
+        Using xform As Drawing2D.Matrix = g.Transform
+          trafo = 1.0F / xform.Elements(0)
+        End Using
         width *= trafo
         height *= trafo
 
@@ -635,7 +638,10 @@ Namespace Grasshopper.GUI
 
         Dim width As Single = icon.Width
         Dim height As Single = icon.Height
-        Dim trafo = 1.0F / g.Transform.Elements(0)
+        Dim trafo As Single
+        Using xform As Drawing2D.Matrix = g.Transform
+          trafo = 1.0F / xform.Elements(0)
+        End Using
         width *= trafo
         height *= trafo
 
