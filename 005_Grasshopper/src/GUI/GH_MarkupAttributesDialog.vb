@@ -224,6 +224,7 @@ Namespace Grasshopper.GUI
         ' slider need the left one.
         If Me.ColourRegion.Contains(e.Location) Then
           Dim menu As New ToolStripDropDown
+          AddHandler menu.Closed, Sub(s, a) Me.BeginInvoke(New MethodInvoker(AddressOf menu.Dispose))
           Dim picker As GH_ColourPicker
 
           picker = GH_DocumentObject.Menu_AppendColourPicker(menu, Me.ModifiedProperties.Colour, AddressOf PickerColourChanged)
@@ -233,6 +234,7 @@ Namespace Grasshopper.GUI
           menu.Show(System.Windows.Forms.Cursor.Position)
         ElseIf Me.DashRegion.Contains(e.Location) Then
           Dim menu As New ToolStripDropDown
+          AddHandler menu.Closed, Sub(s, a) Me.BeginInvoke(New MethodInvoker(AddressOf menu.Dispose))
           GH_DocumentObject.Menu_AppendItem(menu, "Solid", AddressOf SolidClicked, True, (Me.ModifiedProperties.Pattern = GH_MarkupDashPattern.Solid))
           GH_DocumentObject.Menu_AppendItem(menu, "Dotted", AddressOf DottedClicked, True, (Me.ModifiedProperties.Pattern = GH_MarkupDashPattern.Dot))
           GH_DocumentObject.Menu_AppendItem(menu, "Dashed", AddressOf DashedClicked, True, (Me.ModifiedProperties.Pattern = GH_MarkupDashPattern.Dash))
