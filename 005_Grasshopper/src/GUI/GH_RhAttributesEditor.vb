@@ -193,6 +193,7 @@ Public Class GH_RhAttributesEditor
     If (chkLayerColour.Checked) Then Return
 
     Dim moverModeMenu As New ToolStripDropDown()
+    AddHandler moverModeMenu.Closed, Sub(s, a) Me.BeginInvoke(New MethodInvoker(AddressOf moverModeMenu.Dispose))
     Dim ctrlMoverMode As New GH_ColourPicker()
     ctrlMoverMode.AllowNumericInput = False
     ctrlMoverMode.Colour = m_color_override
