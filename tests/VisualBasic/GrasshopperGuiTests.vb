@@ -109,4 +109,19 @@ Public Class GrasshopperGuiTests
     Assert.Equal(viewport.ControlMidPoint, viewport.ProjectPoint(centre))
   End Sub
 
+  <Fact>
+  Public Sub KnobOptionsGiveBackTheValueOnceTheLimitIsWidenedAgain()
+    Using form As New GH_ControlKnobOptionsForm()
+      form.LimitValue = True
+      form.MinimumValue = 0D
+      form.MaximumValue = 10D
+      form.Value = 8D
+      ' A lower maximum clamps the value shown; raising it again brings back the value asked for.
+      form.MaximumValue = 4D
+      Assert.Equal(4D, form.Value)
+      form.MaximumValue = 10D
+      Assert.Equal(8D, form.Value)
+    End Using
+  End Sub
+
 End Class
