@@ -275,6 +275,22 @@ Public Class GrasshopperPluginCommandsTests
   End Sub
 
   <Fact>
+  Public Sub DeveloperSettingsKeepTheOrderOfTheLibraryFolders()
+    Dim folders As List(Of String) = Grasshopper.Folders.CustomAssemblyFolders
+    Dim listed As New List(Of String) From {Path.Combine(Path.GetTempPath(), "gh_first"), Path.Combine(Path.GetTempPath(), "gh_second")}
+    Grasshopper.Folders.CustomAssemblyFolders = listed
+    Try
+      ' Accepting the dialog unchanged stores the folders in the order they were listed.
+      Dim output As String = RunAnswering(Of Grasshopper.GUI.GH_DeveloperSettings)("GrasshopperDeveloperSettings", Function(f) True,
+        Sub(dialog) Named(Of Button)(dialog, "OkButton").PerformClick())
+      Assert.Contains("Command GrasshopperDeveloperSettings: success", output)
+      Assert.Equal(listed, Grasshopper.Folders.CustomAssemblyFolders)
+    Finally
+      Grasshopper.Folders.CustomAssemblyFolders = folders
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub RegisterExtensionsRegistersTheDocumentTypesWithTheirIcons()
     Dim keys As String() = {".gha", ".gh", ".ghx", "Grasshopper Assembly", "Grasshopper Binary Document", "Grasshopper Xml Document"}
     Try
