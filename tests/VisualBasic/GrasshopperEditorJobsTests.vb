@@ -461,6 +461,31 @@ Public Class GrasshopperEditorJobsTests
   End Sub
 
   <Fact>
+  Public Sub OpenDiscardsTheAutoSavedCopyWhenToldToAndOpensTheFile()
+    Dim ed As GH_DocumentEditor = M.Editor()
+    Dim file As String = Path.Combine(Path.GetTempPath(), "discard_" & Guid.NewGuid().ToString("N") & ".gh")
+    Dim autosave As String = Grasshopper.Folders.AutoSaveFolder & GH_Document.AutoSaveFileName(file)
+    Dim saved As New GH_Document()
+    saved.AddObject(New Param_Number() With {.NickName = "saved"}, False)
+    Assert.True(New GH_DocumentIO(saved).Save(file))
+    Dim newer As New GH_Document()
+    newer.AddObject(New Param_Number() With {.NickName = "newer"}, False)
+    Assert.True(New GH_DocumentIO(newer).Save(autosave))
+    Try
+      ' The discarded copy is removed, so it is not offered again, and the file itself is opened.
+      M.WhenShown("Last Chance Recovery", Sub(dlg) M.ControlOf(Of Button)(dlg, Function(b) b.Name = "ButtonIgnoreRecovery").PerformClick())
+      Assert.True(GrasshopperPluginTests.Registry.RunLine("-Grasshopper Document Open " & file))
+      Assert.Equal("saved", M.Canvas.Document.Objects.Single().NickName)
+      Assert.False(System.IO.File.Exists(autosave))
+      Assert.True(GrasshopperPluginTests.Registry.RunLine("-Grasshopper Document Close"))
+    Finally
+      For Each f As String In {file, autosave}
+        If System.IO.File.Exists(f) Then System.IO.File.Delete(f)
+      Next
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub VersionHistoryItemOpensItsWindow()
     Dim ed As GH_DocumentEditor = M.Editor()
     M.Click(ed, "mnuVersionHistory")
