@@ -124,4 +124,20 @@ Public Class GrasshopperGuiTests
     End Using
   End Sub
 
+  <Fact>
+  Public Sub GradientGripDraggedOffAndBackStaysInTheGradient()
+    Dim gradient As New Grasshopper.GUI.Gradient.GH_Gradient({0.0, 0.5, 1.0}, {Color.Red, Color.Lime, Color.Blue})
+    Dim dest As New RectangleF(0, 0, 200, 20)
+    Dim start As Point = Windows.Forms.Cursor.Position
+    Assert.True(gradient.MouseDown(dest, New PointF(100, 10)))
+    ' The drag threshold is measured on the screen cursor.
+    Windows.Forms.Cursor.Position = New Point(start.X + 20, start.Y)
+    gradient.MouseMove(dest, New PointF(100, 200))
+    Assert.Equal(2, gradient.GripCount)
+    gradient.MouseMove(dest, New PointF(150, 10))
+    gradient.MouseUp(dest, New PointF(150, 10), False)
+    Assert.Equal(3, gradient.GripCount)
+    Assert.Equal(0.75, gradient(1).Parameter)
+  End Sub
+
 End Class
