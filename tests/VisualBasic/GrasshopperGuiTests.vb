@@ -140,4 +140,14 @@ Public Class GrasshopperGuiTests
     Assert.Equal(0.75, gradient(1).Parameter)
   End Sub
 
+  <Fact>
+  Public Sub VersionHistoryReleaseShowsTheVersionOfItsOwnLines()
+    Using release As New GH_VersionHistoryRelease()
+      release.PopulateRelease({"Version 1.0", "  ● New thing"})
+      release.PopulateRelease({"  ○ Fixed thing"})
+      Dim header As Windows.Forms.Control = release.Controls.Find("VersionText", True).Single()
+      Assert.Equal("Unspecified version", header.Text)
+    End Using
+  End Sub
+
 End Class
