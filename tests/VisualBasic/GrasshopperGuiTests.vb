@@ -150,4 +150,17 @@ Public Class GrasshopperGuiTests
     End Using
   End Sub
 
+  <Fact>
+  Public Sub MeshingParametersPanelReportsAnEditedSetting()
+    Using panel As New GH_MeshingParametersFrontEnd()
+      panel.Parameters = New Rhino.Geometry.MeshingParameters()
+      Dim raised As Integer = 0
+      AddHandler panel.MeshingParametersChanged, Sub(sender, e) raised += 1
+      Dim box As Windows.Forms.CheckBox = panel.Controls.Find("JaggedSeams", True).OfType(Of Windows.Forms.CheckBox)().Single()
+      box.Checked = Not box.Checked
+      Assert.Equal(1, raised)
+      Assert.Equal(box.Checked, panel.Parameters.JaggedSeams)
+    End Using
+  End Sub
+
 End Class
