@@ -163,4 +163,12 @@ Public Class GrasshopperGuiTests
     End Using
   End Sub
 
+  <Fact>
+  Public Sub NewThemeStartsFromTheDefaultColours()
+    Dim theme As New Grasshopper.GUI.Theme.GH_Theme()
+    Assert.Equal(Color.FromArgb(210, 210, 210).ToArgb(), theme.BackGround.Colour1.ToArgb())
+    Assert.Equal(150, theme.Page.GridWidth)
+    Assert.Equal(Color.FromArgb(255, 250, 90).ToArgb(), theme.Objects.PanelColour.ToArgb())
+  End Sub
+
 End Class
