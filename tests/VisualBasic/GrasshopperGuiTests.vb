@@ -171,4 +171,12 @@ Public Class GrasshopperGuiTests
     Assert.Equal(Color.FromArgb(255, 250, 90).ToArgb(), theme.Objects.PanelColour.ToArgb())
   End Sub
 
+  <Fact>
+  Public Sub StyleWithoutSelectorSortsBeforeOneWithSelector()
+    Dim blank As New Grasshopper.GUI.HTML.GH_CssStyle()
+    Dim named As New Grasshopper.GUI.HTML.GH_CssStyle("p")
+    Assert.True(blank.CompareTo(named) < 0)
+    Assert.True(named.CompareTo(blank) > 0)
+  End Sub
+
 End Class
