@@ -179,4 +179,13 @@ Public Class GrasshopperGuiTests
     Assert.True(named.CompareTo(blank) > 0)
   End Sub
 
+  <Fact>
+  Public Sub RibbonPanelFindsAnItemShownAsPlainDropdown()
+    Dim proxy As IGH_ObjectProxy = Grasshopper.Instances.ComponentServer.ObjectProxies.First(Function(p) p.Guid = New Grasshopper.Kernel.Parameters.Param_Number().ComponentGuid).DuplicateProxy()
+    proxy.Exposure = GH_Exposure.dropdown
+    Dim panel As New Grasshopper.GUI.Ribbon.GH_RibbonPanel("Params")
+    Assert.True(panel.AddItem(New Grasshopper.GUI.Ribbon.GH_RibbonItem(proxy)))
+    Assert.True(panel.Contains(proxy.Guid, GH_Exposure.dropdown))
+  End Sub
+
 End Class
