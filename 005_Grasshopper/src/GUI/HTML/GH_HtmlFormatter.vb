@@ -371,12 +371,12 @@ Namespace Grasshopper.GUI.HTML
       Dim rc As String = source
       ' Numeric references keep these characters apart from the page text encoding. Source must
       ' not be Nothing.
-      rc = rc.Replace("©", "&#169")
-      rc = rc.Replace("®", "&#174")
-      rc = rc.Replace("²", "&#178")
-      rc = rc.Replace("³", "&#179")
-      rc = rc.Replace("×", "&#215")
-      rc = rc.Replace("™", "&#8482")
+      rc = rc.Replace("©", "&#169;")
+      rc = rc.Replace("®", "&#174;")
+      rc = rc.Replace("²", "&#178;")
+      rc = rc.Replace("³", "&#179;")
+      rc = rc.Replace("×", "&#215;")
+      rc = rc.Replace("™", "&#8482;")
       Return rc
     End Function
     Public Shared Function ReplaceBoxDrawingCodes(ByVal source As String) As String
