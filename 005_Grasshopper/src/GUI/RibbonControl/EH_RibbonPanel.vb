@@ -537,12 +537,11 @@ Namespace Grasshopper.GUI.RibbonControl
 
 #Region " Methods: Sorting (IComparable) "
     ''' <summary>
-    ''' A panel with a null or empty name compares equal to every panel. Because List.Sort is not
-    ''' stable, such a panel has no fixed position after sorting.
+    ''' Panels with a null or empty name compare equal to each other and sort before named panels.
     ''' </summary>
     Public Function CompareTo(ByVal other As EH_RibbonPanel) As Integer Implements System.IComparable(Of EH_RibbonPanel).CompareTo
-      If String.IsNullOrEmpty(Me.m_name) Then Return 0
-      If String.IsNullOrEmpty(other.m_name) Then Return 0
+      If String.IsNullOrEmpty(Me.m_name) Then Return If(String.IsNullOrEmpty(other.m_name), 0, -1)
+      If String.IsNullOrEmpty(other.m_name) Then Return 1
 
       ' String.CompareTo uses culture-sensitive comparison.
       Return Me.m_name.CompareTo(other.m_name)
