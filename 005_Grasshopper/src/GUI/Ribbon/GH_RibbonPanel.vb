@@ -564,9 +564,9 @@ Namespace Grasshopper.GUI.Ribbon
     End Sub
 
     Public Function CompareTo(ByVal other As GH_RibbonPanel) As Int32 Implements System.IComparable(Of GH_RibbonPanel).CompareTo
-      ' A panel with no name compares equal to every other panel.
-      If String.IsNullOrEmpty(m_name) Then Return 0
-      If String.IsNullOrEmpty(other.m_name) Then Return 0
+      ' Panels with no name compare equal to each other and sort before named panels.
+      If String.IsNullOrEmpty(m_name) Then Return If(String.IsNullOrEmpty(other.m_name), 0, -1)
+      If String.IsNullOrEmpty(other.m_name) Then Return 1
       Return m_name.CompareTo(other.m_name)
     End Function
 #End Region
