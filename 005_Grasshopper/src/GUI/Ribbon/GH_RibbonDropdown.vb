@@ -78,6 +78,11 @@ Public Class GH_RibbonDropdown
             FadeOut()
         End If
     End Sub
+    Private Sub GH_RibbonPanelDropdown_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles Me.FormClosed
+        Dim img As Image = pnlBar.BackgroundImage
+        pnlBar.BackgroundImage = Nothing
+        If img IsNot Nothing Then img.Dispose()
+    End Sub
     Protected Overrides ReadOnly Property ShowWithoutActivation() As Boolean
         Get
             Return True
