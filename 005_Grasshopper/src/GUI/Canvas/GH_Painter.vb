@@ -681,8 +681,7 @@ Namespace Grasshopper.GUI.Canvas
     Private Function GenerateWirePen_WireLess(ByVal a As PointF, ByVal b As PointF, asel As Boolean, bsel As Boolean, empty As Boolean) As Pen
       Dim fill As Brush = GenerateWirePen_Fill(a, b, asel, bsel, empty)
 
-      Dim gap_pen As New Pen(fill, 4)
-      fill.Dispose()
+      Dim gap_pen As Pen = WirePen(fill, 4)
       gap_pen.DashCap = Drawing2D.DashCap.Round
       ' Very short dashes with round caps render as a row of dots about one pen width apart.
       gap_pen.DashPattern = {0.1F, 1.0F}
@@ -690,10 +689,16 @@ Namespace Grasshopper.GUI.Canvas
 
       Return gap_pen
     End Function
-    Private Function GenerateWirePen_Static_Generic(A As PointF, B As PointF, A_Selected As Boolean, B_Selected As Boolean, Empty As Boolean) As Pen
-      Using fill As Brush = GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty)
-        Return New Pen(fill, 3)
+    ''' <summary>
+    ''' The pen keeps its own copy of the brush, so the fill is disposed here.
+    ''' </summary>
+    Private Function WirePen(fill As Brush, width As Single) As Pen
+      Using fill
+        Return New Pen(fill, width)
       End Using
+    End Function
+    Private Function GenerateWirePen_Static_Generic(A As PointF, B As PointF, A_Selected As Boolean, B_Selected As Boolean, Empty As Boolean) As Pen
+      Return WirePen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 3)
     End Function
     Private Function GenerateWirePen_Static_Faint() As Pen
       Dim alphaPen As New Pen(Color.FromArgb(50, GH_Skin.wire_default), 1.5F)
@@ -701,9 +706,7 @@ Namespace Grasshopper.GUI.Canvas
       Return alphaPen
     End Function
     Private Function GenerateWirePen_Static_Item(A As PointF, B As PointF, A_Selected As Boolean, B_Selected As Boolean, Empty As Boolean) As Pen
-      Using fill As Brush = GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty)
-        Return New Pen(fill, 3)
-      End Using
+      Return WirePen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 3)
     End Function
     Private Function GenerateWirePen_Static_List(A As PointF, B As PointF, A_Selected As Boolean, B_Selected As Boolean, Empty As Boolean) As Pen
       ' Below half scale, the strands of a double line would merge, so the single item pen is used
@@ -711,9 +714,7 @@ Namespace Grasshopper.GUI.Canvas
       If (m_canvas.Graphics.Transform.Elements(0) < 0.5F) Then
         Return GenerateWirePen_Static_Item(A, B, A_Selected, B_Selected, Empty)
       Else
-        Dim fill As Brush = GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty)
-        Dim rndrPen As New Pen(fill, 5)
-        fill.Dispose()
+        Dim rndrPen As Pen = WirePen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 5)
         ' On a 5 unit pen this gives two 2 unit strands with a 1 unit gap.
         rndrPen.CompoundArray = {0.0F, 0.4F, 0.6F, 1.0F}
         Return rndrPen
@@ -724,9 +725,7 @@ Namespace Grasshopper.GUI.Canvas
       If (m_canvas.Graphics.Transform.Elements(0) < 0.5F) Then
         Return GenerateWirePen_Static_Item(A, B, A_Selected, B_Selected, Empty)
       Else
-        Dim fill As Brush = GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty)
-        Dim rndrPen As New Pen(fill, 5)
-        fill.Dispose()
+        Dim rndrPen As Pen = WirePen(GenerateWirePen_Fill(A, B, A_Selected, B_Selected, Empty), 5)
         rndrPen.DashCap = Drawing2D.DashCap.Round
         rndrPen.DashPattern = {3.0F, 0.5F}
         ' Two 1.75 unit strands with a 1.5 unit gap, dashed 15 on and 2.5 off.
