@@ -27,10 +27,11 @@ Namespace Grasshopper.Kernel
         ''' </summary>
         Public Sub DisplayProperties()
 
-            Dim DocumentProperties As New GUI.EH_DefinitionPropertiesEditor
-            DocumentProperties.SetDefinitionProperties(Me)
-            GUI.EH_WindowsFormUtil.CenterFormOnCursor(DocumentProperties, True)
-            DocumentProperties.ShowDialog()
+            Using DocumentProperties As New GUI.EH_DefinitionPropertiesEditor
+                DocumentProperties.SetDefinitionProperties(Me)
+                GUI.EH_WindowsFormUtil.CenterFormOnCursor(DocumentProperties, True)
+                DocumentProperties.ShowDialog()
+            End Using
         End Sub
 
 #End Region
