@@ -79,17 +79,18 @@ Public Class EH_FileWatcher
 #Region "Working"
   Private Sub Watcher_FileChanged(ByVal sender As Object, ByVal e As FileSystemEventArgs)
     If m_active = False Then Exit Sub
-    If m_delegate Is Nothing Then Exit Sub
+    Dim del As FileChanged = m_delegate
+    If del Is Nothing Then Exit Sub
 
     If m_events_on_grasshopper_thread Then
-      EH_InstanceServer.ActiveWindow.Invoke(m_delegate, Me, e.FullPath, e.ChangeType)
+      EH_InstanceServer.ActiveWindow.Invoke(del, Me, e.FullPath, e.ChangeType)
     Else
       If Not m_ui_thread_ctrl Is Nothing Then
-        m_ui_thread_ctrl.Invoke(m_delegate, Me, e.FullPath, e.ChangeType)
+        m_ui_thread_ctrl.Invoke(del, Me, e.FullPath, e.ChangeType)
       ElseIf Not m_ui_thread_form Is Nothing Then
-        m_ui_thread_form.Invoke(m_delegate, Me, e.FullPath, e.ChangeType)
+        m_ui_thread_form.Invoke(del, Me, e.FullPath, e.ChangeType)
       Else
-        m_delegate.Invoke(Me, e.FullPath, e.ChangeType)
+        del.Invoke(Me, e.FullPath, e.ChangeType)
       End If
     End If
   End Sub
@@ -101,6 +102,7 @@ Public Class EH_FileWatcher
     If disposing Then
       RemoveHandler m_watcher.Changed, AddressOf Watcher_FileChanged
       m_watcher.EnableRaisingEvents = False
+      m_watcher.Dispose()
       m_watcher = Nothing
       m_active = False
       m_delegate = Nothing
