@@ -72,6 +72,8 @@ Public Class EH_StateServer
     ''' </summary>
     Public Function RestoreState(ByVal index As Integer, <Out()> ByRef restored_objects As Integer, <Out()> ByRef missing_objects As Integer) As Boolean
         Dim state As EH_State = Me(index)
+        restored_objects = 0
+        missing_objects = 0
 
         For i As Integer = 0 To state.StateCount - 1
             Dim state_data As String
