@@ -55,8 +55,12 @@ Namespace Grasshopper.Kernel.Equivalence
       End Function
 
       Private Overloads Function GetHashCode(obj As Object) As Integer Implements IEqualityComparer.GetHashCode, IEqualityComparer(Of Object).GetHashCode
-        ' The identity hash ignores any GetHashCode override and stays the same while the object's
-        ' state changes.
+        ' Value types hash through DefaultEquality, which also compares them. For reference
+        ' types the identity hash ignores any GetHashCode override and stays the same while the
+        ' object's state changes.
+        If obj?.GetType().IsValueType Then
+          Return DefaultEquality.GetHashCode(obj)
+        End If
         Return RuntimeHelpers.GetHashCode(obj)
       End Function
 
