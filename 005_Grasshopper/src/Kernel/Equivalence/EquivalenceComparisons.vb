@@ -338,9 +338,9 @@ Namespace Grasshopper.Kernel.Equivalence
         Return Rhino.RhinoMath.EpsilonEquals(x, y, Tolerance)
       End Function
       Public Shared Shadows Function GetHashCode(value As Double) As Integer
-        ' Buckets a value by whole multiples of Tolerance. Example: 2.6 * Tolerance and 3.4 *
-        ' Tolerance both round to 3 and get the same hash.
-        Return Math.Round(value / Tolerance).GetHashCode
+        ' Values within Tolerance may lie on either side of any bucket edge, so no bucketing can
+        ' agree with Equals; every Double gets the same hash.
+        Return 0
       End Function
 
       Private ReadOnly EqualityComparer As IEqualityComparer
