@@ -110,15 +110,15 @@ Namespace Grasshopper.Kernel.Expressions
         ElseIf _c = scolon Then
           m_t.Add(EH_CharType.SemiColon)
         ElseIf _c = space OrElse _c = tab Then
-          m_t.Add(EH_CharType.Space)
+          m_t.Add(EH_CharType.whitespace)
         ElseIf _c = underbar AndAlso Me.Prev(i) = space AndAlso _
             (i = Me.Count - 1 OrElse Me.Next(i) = linefeed OrElse _
             Me.Next(i) = [return]) Then
           ' An underscore counts as a continuation only when a space precedes it and a line break
-          ' or the end of text follows it. Anywhere else it is Base.
-          m_t.Add(EH_CharType.LineContinuation)
+          ' or the end of text follows it. Anywhere else it is undefined.
+          m_t.Add(EH_CharType.continuation)
         Else
-          m_t.Add(EH_CharType.Base)
+          m_t.Add(EH_CharType.undefined)
         End If
       Next
     End Sub
