@@ -201,9 +201,9 @@ Namespace Grasshopper.Kernel.Expressions.Functions
           ElseIf args(0).IsNumeric AndAlso args(1).IsNumeric Then
             Return Define_Complex(args)
           Else
-            ' An unmatched two-argument call returns Nothing here, while an unmatched
-            ' three-argument call falls through to the signature exception below.
-            Return Nothing
+            ' An unmatched two-argument call raises the signature exception here, as an unmatched
+            ' three-argument call does below.
+            Throw New GH_SignatureException(args, Me.FriendlyName)
           End If
 
         Case 3
