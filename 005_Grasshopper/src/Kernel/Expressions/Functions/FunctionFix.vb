@@ -10,7 +10,11 @@ Namespace Grasshopper.Kernel.Expressions.Functions
       If args(0).Type = GH_VariantType.double Then
         ' Fix rounds toward zero, so Fix(-2.5) is -2. Other types return Nothing rather than
         ' throwing.
-        Return New GH_Variant(CInt(Fix(args(0)._Double)))
+        Dim fixedValue As Double = Fix(args(0)._Double)
+        If fixedValue >= Integer.MinValue AndAlso fixedValue <= Integer.MaxValue Then
+          Return New GH_Variant(CInt(fixedValue))
+        End If
+        Return New GH_Variant(fixedValue)
       ElseIf args(0).Type = GH_VariantType.int Then
         Return New GH_Variant(args(0)._Int)
       Else
