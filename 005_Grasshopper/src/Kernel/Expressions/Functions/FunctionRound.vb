@@ -21,12 +21,12 @@ Namespace Grasshopper.Kernel.Expressions.Functions
       Dim decimal_point As Integer = 0
       If args.Count = 2 Then
         If Not args(1).IsNumeric Then Throw New GH_SolverException(String.Format("You must supply a numeric decimal rounding value for the {0} function.", Me.FriendlyName))
-        ' d is read through _Int, then clamped to 0–16. So -2 becomes 0 and 20 becomes 16.
+        ' d is read through _Int, then clamped to 0–15. So -2 becomes 0 and 20 becomes 15.
         decimal_point = args(1)._Int
 
         'clip
         decimal_point = Math.Max(decimal_point, 0)
-        decimal_point = Math.Min(decimal_point, 16)
+        decimal_point = Math.Min(decimal_point, 15)
 
       End If
 
