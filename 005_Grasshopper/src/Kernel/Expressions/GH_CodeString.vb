@@ -292,6 +292,7 @@ Namespace Grasshopper.Kernel.Expressions
           End If
 
           m_String = m_String.Substring(0, nPosition) & replace & m_String.Substring(nPosition + token.Length)
+          nOffset = nPosition + Len(replace)
         End If
       Loop Until nPosition < 0
     End Sub
