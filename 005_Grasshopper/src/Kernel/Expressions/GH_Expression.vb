@@ -97,13 +97,13 @@ Namespace Grasshopper.Kernel.Expressions
       writer.SetDouble("X", m_X)
       writer.SetDouble("Y", m_Y)
       writer.SetDouble("Z", m_Z)
-      Return Nothing
+      Return True
     End Function
     Public Function Read(ByVal reader As GH_IO.Serialization.GH_IReader) As Boolean Implements GH_IO.Serialization.IGH_Readable.Read
       m_X = reader.GetDouble("X")
       m_Y = reader.GetDouble("Y")
       m_Z = reader.GetDouble("Z")
-      Return Nothing
+      Return True
     End Function
     Public Function CastFrom(ByVal source As Object) As Boolean Implements IGH_Goo.CastFrom
       ' Both conversion modes are allowed. If conversion fails, the coordinates are left unchanged
@@ -119,7 +119,7 @@ Namespace Grasshopper.Kernel.Expressions
       ' GH_Point is tested first, so a target typed as Object or IGH_Goo receives a GH_Point, not
       ' an On3dPoint.
       If GetType(T).IsAssignableFrom(GetType(Types.GH_Point)) Then
-        ' A non-null target is updated in place rather than replaced, so the caller's existing
+        ' A non-null GH_Point target is updated in place rather than replaced, so the caller's existing
         ' instance gets the new coordinates.
         If target Is Nothing Then
           Dim pp As New Types.GH_Point
@@ -127,7 +127,11 @@ Namespace Grasshopper.Kernel.Expressions
           target = DirectCast(CObj(pp), T)
           Return True
         Else
-          Dim gh As Types.GH_Point = DirectCast(CObj(target), Types.GH_Point)
+          Dim gh As Types.GH_Point = TryCast(CObj(target), Types.GH_Point)
+          If gh Is Nothing Then
+            gh = New Types.GH_Point
+            target = DirectCast(CObj(gh), T)
+          End If
           gh.SetPoint(X, Y, Z)
           Return True
         End If
