@@ -208,6 +208,7 @@ Namespace Grasshopper.Kernel.Expressions
       GH_WindowsFormUtil.CenterFormOnScreen(view, True)
       ' The dialog is modal, so this returns only when it closes.
       view.ShowDialog(wnd)
+      view.Dispose()
     End Sub
 #End Region
 
@@ -755,8 +756,8 @@ Namespace Grasshopper.Kernel.Expressions
           Throw New GH_SyntaxException(String.Format("Operator ! not defined for {0}", V.Type))
       End Select
 
-      ' 0! throws, as do negative values.
-      If (nValue <= 0) Then Throw New GH_SolverException("Operator ! only defined for positive numbers")
+      ' Negative values throw; 0! is 1.
+      If (nValue < 0) Then Throw New GH_SolverException("Operator ! only defined for non-negative numbers")
 
       Dim result As Double = 1.0
       If (nValue > 1) Then
@@ -1086,8 +1087,8 @@ Namespace Grasshopper.Kernel.Expressions
 
       If (A.Type = GH_VariantType.point AndAlso B.Type = GH_VariantType.plane) Then
         Dim p As Rhino.Geometry.Point3d = A._Point
-        ' The point is projected onto the plane with Plane.ClosestPoint.
-        p = B._Plane.ClosestPoint(p)
+        ' The point is remapped into plane coordinates with Plane.RemapToPlaneSpace.
+        B._Plane.RemapToPlaneSpace(A._Point, p)
         Return New GH_Variant(p)
       Else
         Throw New GH_SyntaxException(String.Format("Operator ↓ not defined for {0} and {1}", A.Type, B.Type))
