@@ -152,8 +152,8 @@ Namespace Grasshopper.Kernel.Expressions
 
       ' Suffixes x, u, r and real all map to α. The y, v, i and imaginary group maps to β, and z
       ' and w map to γ.
-      sCode.Replace(".x", "α", True, True) : sCode.Replace(".u", "α", True, True) : sCode.Replace(".r", "α", True, True) : sCode.Replace(".real", "α", True, True)
-      sCode.Replace(".y", "β", True, True) : sCode.Replace(".v", "β", True, True) : sCode.Replace(".i", "β", True, True) : sCode.Replace(".imag", "β", True, True) : sCode.Replace(".imaginary", "β", True, True)
+      sCode.Replace(".x", "α", True, True) : sCode.Replace(".u", "α", True, True) : sCode.Replace(".real", "α", True, True) : sCode.Replace(".r", "α", True, True)
+      sCode.Replace(".y", "β", True, True) : sCode.Replace(".v", "β", True, True) : sCode.Replace(".imaginary", "β", True, True) : sCode.Replace(".imag", "β", True, True) : sCode.Replace(".i", "β", True, True)
       sCode.Replace(".z", "γ", True, True) : sCode.Replace(".w", "γ", True, True) : sCode.Replace(".o", "ο", True, True)
 
       ' For example, "{a,b}" becomes " Define(a,b)". Every closing brace becomes a parenthesis,
