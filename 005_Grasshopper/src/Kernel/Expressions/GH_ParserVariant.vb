@@ -31,7 +31,7 @@ Namespace Grasshopper.Kernel.Expressions
         End Function
         Public ReadOnly Property VariantType() As GH_VariantType
             Get
-                Return GH_VariantType.Boolean
+                Return GH_VariantType.bool
             End Get
         End Property
         Public ReadOnly Property IsNumeric() As Boolean
@@ -160,7 +160,7 @@ Namespace Grasshopper.Kernel.Expressions
         End Function
         Public ReadOnly Property VariantType() As GH_VariantType
             Get
-                Return GH_VariantType.Integer
+                Return GH_VariantType.int
             End Get
         End Property
         Public ReadOnly Property IsNumeric() As Boolean
