@@ -225,7 +225,11 @@ Namespace Grasshopper.Kernel
       ' Region.IsEmpty needs a Graphics for its coordinate space. Without one from the active
       ' canvas, the answer is false, meaning not crossing.
       Dim gr As System.Drawing.Graphics = GH_InstanceServer.ActiveCanvas.GetGraphicsObject(True)
-      If (gr Is Nothing) Then Return False
+      If (gr Is Nothing) Then
+        If (fuzz > 0) Then fillPath.Dispose()
+        fillRegion.Dispose()
+        Return False
+      End If
       Dim ans As Boolean = Not fillRegion.IsEmpty(gr)
       gr.Dispose()
 
