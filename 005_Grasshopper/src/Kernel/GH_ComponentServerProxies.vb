@@ -145,6 +145,8 @@ Namespace Grasshopper.Kernel
         twin.m_icon = New Lazy(Of Bitmap)(Function() img)
         ' Forces the twin's Lazy at once, so it already holds the cloned bitmap.
         img = twin.m_icon.Value
+      Else
+        twin.m_icon = New Lazy(Of Bitmap)(Function() Nothing)
       End If
       Return twin
     End Function
