@@ -532,9 +532,9 @@ Public NotInheritable Class GH_ComponentServer
       If Not info.IsDotNet Then Continue For
 
       Dim loadLpOk As Boolean = True
-      ' Continues only when IsLoadProtected returns True with a False out value, the reverse of
-      ' the startup scan in ExternalFiles.
-      If Not info.IsLoadProtected(loadLpOk) OrElse loadLpOk Then Continue For
+      ' Continues only when IsLoadProtected returns True with a True out value, as in the
+      ' startup scan in ExternalFiles.
+      If Not info.IsLoadProtected(loadLpOk) OrElse Not loadLpOk Then Continue For
 
       Dim dependsOnGH As Boolean = False
       Dim settings As PersistentSettings = PersistentSettings.FromPlugInId(kvp.Key)
@@ -909,7 +909,7 @@ Public NotInheritable Class GH_ComponentServer
             If fiA.FileVersion.Equals(fiB.FileVersion) Then
               Dim dA As Date = File.GetLastWriteTime(lExternalFiles(i).FilePath)
               Dim dB As Date = File.GetLastWriteTime(lExternalFiles(q).FilePath)
-              If dA.CompareTo(dB) > 0 Then
+              If dA.CompareTo(dB) < 0 Then
                 test = 2
               End If
             Else
@@ -1735,45 +1735,46 @@ Public NotInheritable Class GH_ComponentServer
       Dim settings As New Mono.Cecil.ReaderParameters(Mono.Cecil.ReadingMode.Immediate)
       settings.AssemblyResolver = New GrasshopperResolver()
 
-      Dim ghc As Mono.Cecil.AssemblyDefinition = Mono.Cecil.AssemblyDefinition.ReadAssembly(file, settings)
-      If ghc Is Nothing Then Return GH_LoadingDemand.Default
+      Using ghc As Mono.Cecil.AssemblyDefinition = Mono.Cecil.AssemblyDefinition.ReadAssembly(file, settings)
+        If ghc Is Nothing Then Return GH_LoadingDemand.Default
 
-      If Not ghc.HasCustomAttributes Then Return GH_LoadingDemand.Default
+        If Not ghc.HasCustomAttributes Then Return GH_LoadingDemand.Default
 
-      Dim attribs As Mono.Collections.Generic.Collection(Of Mono.Cecil.CustomAttribute) = ghc.CustomAttributes
-      If attribs Is Nothing Then Return GH_LoadingDemand.Default
+        Dim attribs As Mono.Collections.Generic.Collection(Of Mono.Cecil.CustomAttribute) = ghc.CustomAttributes
+        If attribs Is Nothing Then Return GH_LoadingDemand.Default
 
-      'Enumerate all custom attributes, search for the correct one.
-      For Each r As Mono.Cecil.CustomAttribute In attribs
-        ' Matching is by substring of the full type name.
-        If r.AttributeType.FullName.Contains("GH_LoadingAttribute") Then
+        'Enumerate all custom attributes, search for the correct one.
+        For Each r As Mono.Cecil.CustomAttribute In attribs
+          ' Matching is by substring of the full type name.
+          If r.AttributeType.FullName.Contains("GH_LoadingAttribute") Then
 
-          'Ok, we've found the attribute we're after now.
-          'How did the user constrain the loading mechanism?
-          Dim args As Mono.Collections.Generic.Collection(Of Mono.Cecil.CustomAttributeArgument) = r.ConstructorArguments
-          If args Is Nothing Then Return GH_LoadingDemand.Default
+            'Ok, we've found the attribute we're after now.
+            'How did the user constrain the loading mechanism?
+            Dim args As Mono.Collections.Generic.Collection(Of Mono.Cecil.CustomAttributeArgument) = r.ConstructorArguments
+            If args Is Nothing Then Return GH_LoadingDemand.Default
 
-          'Did the attribute specify a valid constructor? (should always be true).
-          If args.Count = 0 Then Return GH_LoadingDemand.Default
+            'Did the attribute specify a valid constructor? (should always be true).
+            If args.Count = 0 Then Return GH_LoadingDemand.Default
 
-          'Test if the right kind of argument was passed.
-          For Each v As Mono.Cecil.CustomAttributeArgument In args
-            If v.Type.FullName.Contains("GH_LoadingDemand") Then
+            'Test if the right kind of argument was passed.
+            For Each v As Mono.Cecil.CustomAttributeArgument In args
+              If v.Type.FullName.Contains("GH_LoadingDemand") Then
 
-              If TypeOf (v.Value) IsNot Integer Then Continue For
+                If TypeOf (v.Value) IsNot Integer Then Continue For
 
-              'At this point, we know that we can cast the object to an Integer.
-              Select Case CType(v.Value, Integer)
-                ' Raw values: 1 forces loading from bytes, 2 forces direct loading, and any other
-                ' value means default. Any read failure below also yields Default.
-                Case 1 : Return GH_LoadingDemand.ForceCOFF
-                Case 2 : Return GH_LoadingDemand.ForceDirect
-                Case Else : Return GH_LoadingDemand.Default
-              End Select
-            End If
-          Next
-        End If
-      Next
+                'At this point, we know that we can cast the object to an Integer.
+                Select Case CType(v.Value, Integer)
+                  ' Raw values: 1 forces loading from bytes, 2 forces direct loading, and any other
+                  ' value means default. Any read failure below also yields Default.
+                  Case 1 : Return GH_LoadingDemand.ForceCOFF
+                  Case 2 : Return GH_LoadingDemand.ForceDirect
+                  Case Else : Return GH_LoadingDemand.Default
+                End Select
+              End If
+            Next
+          End If
+        Next
+      End Using
       Return GH_LoadingDemand.Default
     Catch ex As Exception
       Return GH_LoadingDemand.Default
