@@ -131,7 +131,7 @@ Namespace Grasshopper.Kernel
 
       ' Lines always map to 0 to 1, whatever their length.
       If (id = GH_TypeLib.id_rc_line) OrElse (id = GH_TypeLib.id_gh_line) Then rc = New Rhino.Geometry.Interval(0.0, 1.0) : Return True
-      If (id = GH_TypeLib.id_rc_polyline) Then rc = New Rhino.Geometry.Interval(0.0, CType(data, Polyline).Count) : Return True
+      If (id = GH_TypeLib.id_rc_polyline) Then rc = New Rhino.Geometry.Interval(0.0, CType(data, Polyline).SegmentCount) : Return True
 
       ' Circles and ellipses always map to a full turn of 0 to 2π, whatever their size.
       If (id = GH_TypeLib.id_rc_circle) OrElse _
