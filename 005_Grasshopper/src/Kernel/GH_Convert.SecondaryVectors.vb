@@ -550,8 +550,8 @@ Namespace Grasshopper.Kernel
         Dim ir As Rhino.Geometry.InstanceReferenceGeometry = gh_ir.Value
         Dim xform As Transform
         If ir Is Nothing Then
-          ' A missing instance geometry uses the zero transformation instead of failing.
-          xform = Transform.ZeroTransformation
+          ' A missing instance geometry has no transformation to give a plane.
+          Return False
         Else
           xform = ir.Xform
         End If
