@@ -504,7 +504,7 @@ Namespace Grasshopper.Kernel
             rc = srf.ToBrep()
             Return True
           End If
-          Return True
+          Return False
 
         Case GH_TypeLib.id_rc_torus
           Dim srf As Surface = CType(data, Torus).ToRevSurface()
@@ -514,8 +514,10 @@ Namespace Grasshopper.Kernel
 
         Case GH_TypeLib.id_rc_cone
           Dim srf As Surface = CType(data, Cone).ToRevSurface()
+          If srf Is Nothing Then Return False
           rc = srf.ToBrep()
-          rc.CapPlanarHoles(0)
+          Dim capped = rc.CapPlanarHoles(0)
+          If capped IsNot Nothing Then rc = capped
           Return True
 
         Case GH_TypeLib.id_rc_extrusion
