@@ -34,7 +34,7 @@ Namespace Grasshopper.Kernel
           ' The referenced document object is looked up by id. Its geometry is duplicated so the
           ' caller never holds the document's own instance.
           Dim objref As New ObjRef(Nothing, id)
-          Dim geom As GeometryBase = objref.Object.Geometry
+          Dim geom As GeometryBase = objref.Object()?.Geometry
           Dim extr As Extrusion = TryCast(geom, Extrusion)
           ' Exit Select leads to the final Return False. This is the same pattern used by every
           ' failing case in these converters.
@@ -141,13 +141,13 @@ Namespace Grasshopper.Kernel
           ' Meshes are converted with smooth creation options, so the result is a smoothed SubD
           ' rather than a faceted copy of the mesh.
           rc = SubD.CreateFromMesh(msh, SubDCreationOptions.Smooth)
-          Return True
+          Return rc IsNot Nothing
 
         Case GH_TypeLib.id_gh_mesh
           Dim gMesh As GH_Mesh = CType(data, GH_Mesh)
           If gMesh.Value Is Nothing Then Return False
           rc = SubD.CreateFromMesh(gMesh.Value, SubDCreationOptions.Smooth)
-          Return True
+          Return rc IsNot Nothing
 
       End Select
 
