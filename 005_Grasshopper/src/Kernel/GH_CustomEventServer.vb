@@ -74,12 +74,13 @@ Namespace Grasshopper.Kernel
 
     Private Sub OnUndoRedo(sender As Object, e As UndoRedoEventArgs)
       'Only react when the undo/redo command is done
-      If Not (e.IsEndRecording OrElse e.IsEndRedo) Then Return
+      If Not (e.IsEndRecording OrElse e.IsEndUndo OrElse e.IsEndRedo) Then Return
       'Check if we need to reset anything, and do so.
       If m_update Then
         ' The consumer runs before the table is cleared, so it can still read GuidTable.
         m_consumer.PartialExpiration(Me)
         m_table.Clear()
+        m_update = False
       End If
     End Sub
 
