@@ -719,7 +719,7 @@ Namespace Grasshopper.Kernel
       ExpireGroups(removed)
       Modified()
 
-      For Each ob In objectList
+      For Each ob In removedObjs
         ob.RemovedFromDocument(Me)
       Next
 
