@@ -634,6 +634,7 @@ Namespace Grasshopper.Kernel
       Else
         form.ShowDialog(Win32.MainRhinoWindow())
       End If
+      form.Dispose()
 
       ' Every GUID shown in the dialog is ignored for the rest of the process, whatever the user
       ' chose. Because this set is shared, other documents won't ask about the same GUIDs again.
