@@ -84,8 +84,8 @@ Partial Public NotInheritable Class GH_Document
         End If
         ' This assumes the item arrived with only its own text, so index 1 is the name column and
         ' index 3 is the author column.
-        item.SubItems(1).ForeColor = SystemColors.Control
-        item.SubItems(3).ForeColor = SystemColors.Control
+        item.SubItems(1).ForeColor = SystemColors.GrayText
+        item.SubItems(3).ForeColor = SystemColors.GrayText
 
         item.SubItems(1).Font = GH_FontServer.NewFont(SystemFonts.DefaultFont, FontStyle.Italic)
         item.SubItems(3).Font = GH_FontServer.ConsoleSmallAdjusted
