@@ -651,7 +651,7 @@ Namespace Grasshopper.Kernel
               d_list.Add(recipient)
 
               'Don't forget to recurse further down.
-              RecurseDownStreamObjects(recipient, d_list)
+              RecurseDownStreamObjects(recipient, d_list, filter)
             End If
 
           Case GH_ParamKind.input
@@ -665,7 +665,7 @@ Namespace Grasshopper.Kernel
                 d_list.Add(comp)
                 'Recurse through outputs.
                 For Each dst_param As IGH_Param In comp.Params.Output
-                  RecurseDownStreamObjects(dst_param, d_list)
+                  RecurseDownStreamObjects(dst_param, d_list, filter)
                 Next
               End If
             End If
