@@ -645,17 +645,14 @@ Namespace Grasshopper.Kernel
 
         Friend ReadOnly Iterator Property CustomPreviewCaches As IEnumerable(Of IGH_CustomPreviewObject)
             Get
-                ' The loop stops at the first entry in m_drawList that is not an
-                ' IGH_CustomPreviewObject, and nothing after it is yielded. Preview objects are
-                ' only reported when they form an unbroken run at the start of the draw list. For
-                ' example, with [preview, preview, other, preview], only the first two are
-                ' yielded.
+                ' Entries in m_drawList that are not an IGH_CustomPreviewObject are skipped, and
+                ' every preview object is yielded in draw list order. For example, with
+                ' [preview, preview, other, preview], all three preview objects are yielded.
                 For i As Integer = 0 To m_drawList.Count - 1
                     Dim previewObject = TryCast(m_drawList(i), IGH_CustomPreviewObject)
-                    ' Return ends the iterator rather than skipping the entry. Changing this to
-                    ' Continue For would also yield preview objects that appear later in the draw
-                    ' list.
-                    If previewObject Is Nothing Then Return
+                    ' Continue For skips the entry, so preview objects that appear later in the
+                    ' draw list are still yielded.
+                    If previewObject Is Nothing Then Continue For
                     Yield previewObject
                 Next
             End Get
