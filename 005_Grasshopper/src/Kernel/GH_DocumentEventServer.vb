@@ -244,8 +244,8 @@ Namespace Grasshopper.Kernel
       If e.IsBeginRecording Then
         m_undo_recording = True
       ElseIf e.IsBeforeEndRecording Then
+        If Not m_undo_recording Then Return   ' This event can be raised again for nested undo records.
         m_undo_recording = False
-        If m_undo_recording Then Return       ' This event can be raised again for nested undo records.
         If Command.InCommand() Then Return
         If m_document_modified OrElse m_document.ScheduleDelay = 0 Then
           m_document_modified = False
