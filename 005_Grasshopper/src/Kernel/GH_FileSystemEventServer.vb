@@ -51,7 +51,13 @@ Namespace Grasshopper.Kernel
       If (m_context IsNot Nothing) Then
         m_context = Nothing
       End If
-      m_queue.Clear()
+      SyncLock m_queue
+        m_queue.Clear()
+      End SyncLock
+      For Each wd As WatcherData In m_watchers
+        wd.m_watcher.EnableRaisingEvents = False
+        wd.m_watcher.Dispose()
+      Next
       m_watchers.Clear()
     End Sub
 
@@ -106,6 +112,8 @@ Namespace Grasshopper.Kernel
         Dim wd As WatcherData = m_watchers(i)
         If (wd.m_owner IsNot owner) Then Continue For
 
+        wd.m_watcher.EnableRaisingEvents = False
+        wd.m_watcher.Dispose()
         m_watchers.RemoveAt(i)
       Next
     End Sub
@@ -116,6 +124,8 @@ Namespace Grasshopper.Kernel
         If ((wd.m_owner IsNot owner) OrElse
             (Not GH_FilePathUtils.PathComparer.Equals(wd.m_path, path))) Then Continue For
 
+        wd.m_watcher.EnableRaisingEvents = False
+        wd.m_watcher.Dispose()
         m_watchers.RemoveAt(i)
       Next
     End Sub
@@ -140,7 +150,9 @@ Namespace Grasshopper.Kernel
       m_timer.Stop()
       ' Upper-casing makes the queue treat paths differing only in case as one entry.
       fullpath = fullpath.ToUpperInvariant()
-      If (Not m_queue.Contains(fullpath)) Then m_queue.Add(fullpath)
+      SyncLock m_queue
+        If (Not m_queue.Contains(fullpath)) Then m_queue.Add(fullpath)
+      End SyncLock
       m_timer.Start()
     End Sub
 
@@ -153,8 +165,11 @@ Namespace Grasshopper.Kernel
     Private Shared Sub TimerElapsed_ThreadSafe(state As Object)
       ' Queue and watcher list are copied first, so callbacks may add or remove watchers without
       ' disturbing this loop.
-      Dim q As List(Of String) = New List(Of String)(m_queue)
-      m_queue.Clear()
+      Dim q As List(Of String)
+      SyncLock m_queue
+        q = New List(Of String)(m_queue)
+        m_queue.Clear()
+      End SyncLock
 
       Dim w As List(Of WatcherData) = New List(Of WatcherData)(m_watchers)
 
