@@ -42,6 +42,7 @@ Namespace Grasshopper.Kernel
     Private m_lastEventArgs As FileSystemEventArgs
     Private m_lastEventTimer As System.Threading.Timer
     Private m_is_disposed As Boolean = False
+    Private ReadOnly m_lock As New Object()
 
     ''' <summary>
     ''' Private; instances come only from the Create factory methods.
@@ -161,10 +162,18 @@ Namespace Grasshopper.Kernel
         Return m_active
       End Get
       Set(value As Boolean)
-        If (m_active = value) Then Return
-        m_active = value
-        ' The underlying watcher is switched too, so nothing is raised while inactive.
-        m_watcher.EnableRaisingEvents = value
+        SyncLock m_lock
+          If (m_active = value) Then Return
+          m_active = value
+          ' The underlying watcher is switched too, so nothing is raised while inactive.
+          m_watcher.EnableRaisingEvents = value
+          ' A pending event is held while inactive and its buffer timer restarts on reactivation.
+          If (value) Then
+            If (Not m_lastEventArgs Is Nothing) Then CreateBufferTimer()
+          Else
+            DestroyBufferTimer()
+          End If
+        End SyncLock
       End Set
     End Property
     Public ReadOnly Property Path As String
@@ -211,44 +220,55 @@ Namespace Grasshopper.Kernel
     End Sub
 
     Private Sub WatcherEvent(sender As Object, e As FileSystemEventArgs)
-      'Kill the buffer timer.
-      DestroyBufferTimer()
+      Dim flushed As FileSystemEventArgs = Nothing
+      Dim immediate As FileSystemEventArgs = Nothing
+      SyncLock m_lock
+        'Kill the buffer timer.
+        DestroyBufferTimer()
 
-      ' The timer was already stopped, so a pending event is held, not delivered, while inactive.
-      If (Not m_active) Then Return
-      If (Not m_lastEventArgs Is Nothing) Then
-        'There's an event pending, check if it's a different file.
-        If (m_lastEventArgs.FullPath.Equals(e.FullPath, StringComparison.OrdinalIgnoreCase)) Then
-          'Just cache the new event.
-          m_lastEventArgs = e
-          'Restart the buffer timer.
-          CreateBufferTimer()
-          Return
-        Else
-          'We're changing files, process the old one immediately.
-          If (Not m_delegate0 Is Nothing) Then
-            InvokeMethod(m_delegate0, New Object() {m_lastEventArgs.FullPath})
-          ElseIf (Not m_delegate1 Is Nothing) Then
-            InvokeMethod(m_delegate1, New Object() {Me, m_lastEventArgs.FullPath, m_lastEventArgs.ChangeType})
+        ' The timer was already stopped, so a pending event is held, not delivered, while inactive.
+        If (Not m_active) Then Return
+        If (Not m_lastEventArgs Is Nothing) Then
+          'There's an event pending, check if it's a different file.
+          If (m_lastEventArgs.FullPath.Equals(e.FullPath, StringComparison.OrdinalIgnoreCase)) Then
+            'Just cache the new event.
+            m_lastEventArgs = e
+            'Restart the buffer timer.
+            CreateBufferTimer()
+            Return
+          Else
+            'We're changing files, process the old one immediately.
+            flushed = m_lastEventArgs
+            m_lastEventArgs = Nothing
           End If
-          m_lastEventArgs = Nothing
         End If
-      End If
 
-      ' Reached with no pending event, either because there was none or because it was just
-      ' flushed.
-      If (Buffer.Ticks = 0L) Then
-        'React immediately.
-        If (Not m_delegate0 Is Nothing) Then
-          InvokeMethod(m_delegate0, New Object() {e.FullPath})
-        ElseIf (Not m_delegate1 Is Nothing) Then
-          InvokeMethod(m_delegate1, New Object() {Me, e.FullPath, e.ChangeType})
+        ' Reached with no pending event, either because there was none or because it was just
+        ' flushed.
+        If (Buffer.Ticks = 0L) Then
+          'React immediately.
+          immediate = e
+          m_lastEventArgs = Nothing
+        Else
+          'Delay a little.
+          m_lastEventArgs = e
+          CreateBufferTimer()
         End If
-        m_lastEventArgs = Nothing
-      Else
-        'Delay a little.
-        m_lastEventArgs = e
-        CreateBufferTimer()
+      End SyncLock
+
+      Report(flushed)
+      Report(immediate)
+    End Sub
+
+    ''' <summary>
+    ''' Hands an event on to whichever callback was given, if any.
+    ''' </summary>
+    Private Sub Report(args As FileSystemEventArgs)
+      If (args Is Nothing) Then Return
+      If (Not m_delegate0 Is Nothing) Then
+        InvokeMethod(m_delegate0, New Object() {args.FullPath})
+      ElseIf (Not m_delegate1 Is Nothing) Then
+        InvokeMethod(m_delegate1, New Object() {Me, args.FullPath, args.ChangeType})
       End If
     End Sub
 
@@ -276,16 +296,15 @@ Namespace Grasshopper.Kernel
     ''' Runs on a thread-pool thread. InvokeMethod moves the call to the chosen UI thread.
     ''' </summary>
     Private Sub BufferTimerCallback(state As Object)
-      DestroyBufferTimer()
-
-      If (Not m_lastEventArgs Is Nothing) Then
-        If (Not m_delegate0 Is Nothing) Then
-          InvokeMethod(m_delegate0, New Object() {m_lastEventArgs.FullPath})
-        ElseIf (Not m_delegate1 Is Nothing) Then
-          InvokeMethod(m_delegate1, New Object() {Me, m_lastEventArgs.FullPath, m_lastEventArgs.ChangeType})
-        End If
+      Dim args As FileSystemEventArgs
+      SyncLock m_lock
+        DestroyBufferTimer()
+        If (Not m_active) Then Return
+        args = m_lastEventArgs
         m_lastEventArgs = Nothing
-      End If
+      End SyncLock
+
+      Report(args)
     End Sub
 
     Private Sub InvokeMethod(method As [Delegate], arguments As Object())
@@ -320,10 +339,19 @@ Namespace Grasshopper.Kernel
       If (Not m_is_disposed) Then
         If (disposing) Then
           RemoveHandler m_watcher.Changed, AddressOf WatcherEvent
+          RemoveHandler m_watcher.Created, AddressOf WatcherEvent
+          RemoveHandler m_watcher.Renamed, AddressOf WatcherEvent
+          RemoveHandler m_watcher.Deleted, AddressOf WatcherEvent
           m_watcher.EnableRaisingEvents = False
+          m_watcher.Dispose()
           m_watcher = Nothing
-          m_active = False
+          SyncLock m_lock
+            DestroyBufferTimer()
+            m_lastEventArgs = Nothing
+            m_active = False
+          End SyncLock
           m_delegate0 = Nothing
+          m_delegate1 = Nothing
         End If
       End If
       ' Set even when disposing is False, so a later Dispose(True) does no cleanup.
