@@ -137,6 +137,7 @@ Namespace Grasshopper.Kernel
           'Disable the watcher
           m_watcher.EnableRaisingEvents = False
           'Dispose off the watcher
+          m_watcher.Dispose()
           m_watcher = Nothing
           'Set active to false so we won't do anything either
           m_active = False
