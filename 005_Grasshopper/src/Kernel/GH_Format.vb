@@ -104,7 +104,7 @@ Namespace Grasshopper.Kernel
         Case Rhino.UnitSystem.Megameters
           Return "Megametres"
         Case Rhino.UnitSystem.Meters
-          Return "Metre"
+          Return "Metres"
         Case Rhino.UnitSystem.Microinches
           Return "Microinches" 'Same as thou?
         Case Rhino.UnitSystem.Microns
@@ -986,13 +986,15 @@ Namespace Grasshopper.Kernel
 
       Dim date_ext As String = String.Empty
 
-      ' The ordinal suffix is chosen from the last digit of the day number.
+      ' The ordinal suffix is chosen from the last digit of the day number, except that days 11, 12
+      ' and 13 take "th".
       Select Case data.Day.ToString().Last()
         Case "1"c : date_ext = "st"
         Case "2"c : date_ext = "nd"
         Case "3"c : date_ext = "rd"
         Case Else : date_ext = "th"
       End Select
+      If (data.Day >= 11 AndAlso data.Day <= 13) Then date_ext = "th"
 
       If GH_Convert.IsPureDate(data) Then
         ' The suffix and year are inserted as quoted literals so the date pattern does not read
