@@ -76,7 +76,7 @@ Namespace Grasshopper.Kernel
     End Sub
     Public Sub New(ByVal ParamArray pat As Guid())
       ' The array is cloned so the caller's array cannot alter the pattern later.
-      _pattern = DirectCast(pat.Clone(), Guid())
+      If pat IsNot Nothing Then _pattern = DirectCast(pat.Clone(), Guid())
     End Sub
     Public Sub New(ByVal other As GH_MarkovPattern)
       ' The outcomes are deep-copied, so changing valences on the copy leaves other untouched.
