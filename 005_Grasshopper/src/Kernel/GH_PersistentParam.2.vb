@@ -125,8 +125,10 @@ Namespace Grasshopper.Kernel
             If ClearBounds.Contains(e.Location) Then
               ' Clearing changes what the tags show, so layout is expired and the canvas redrawn
               ' before the release is reported.
+              CObject.DataMapping = GH_DataMapping.None
               CObject.ClearData()
               CObject.Attributes.ExpireLayout()
+              CObject.ExpireSolution(True)
               Instances.ActiveCanvas.Refresh()
               Return GH_ObjectResponse.Release
             End If
