@@ -196,6 +196,7 @@ Namespace Grasshopper.Kernel
       If m_dataPersistent.IsEmpty AndAlso items Is Nothing Then
         Return
       End If
+      If items Is Nothing Then items = New GH_Structure(Of T)
       If m_dataPersistent.IsEmpty AndAlso items.IsEmpty Then
         Return
       End If
