@@ -38,7 +38,7 @@ Namespace Grasshopper.Kernel
 
     Public Shared ReadOnly Property PeakPrivateBytes As Long
       Get
-        Return _proc.PeakWorkingSet64
+        Return _proc.PeakPagedMemorySize64
       End Get
     End Property
 
