@@ -76,8 +76,8 @@ Namespace Grasshopper.Kernel
             Dim x As New List(Of String)
             For Each pp As System.Reflection.ParameterInfo In p
               Dim k As String = If(pp.IsOptional, "Optional ", String.Empty)
-              Dim y As String = If(pp.IsOut, "ByVal ", "ByRef ")
-              x.Add(String.Format("{0}{1} As {2}", k, y, pp.Name, pp.ParameterType.Name))
+              Dim y As String = If(pp.IsOut, "ByRef ", "ByVal ")
+              x.Add(String.Format("{0}{1}{2} As {3}", k, y, pp.Name, pp.ParameterType.Name))
             Next
 
             s &= String.Join(", ", x.ToArray)
