@@ -249,6 +249,8 @@ Namespace Grasshopper.Kernel
       For i As Integer = 0 To Me.Count - 1
         Dim item As GH_State = MyBase.Item(i)
         If item.Name.Equals(name, StringComparison.Ordinal) Then
+          restored_objects = 0
+          missing_objects = 0
           Return RestoreState(i, restored_objects, missing_objects)
         End If
       Next
