@@ -68,8 +68,9 @@ Namespace Grasshopper.Kernel
 
       GH_GraphicsUtil.RenderCenteredText(graphics, "A", font, Color.FromArgb(85, 85, 85), New PointF(Stage.X + 7.5F, Stage.Y + 8.0F))
 
-      ' The pen is the only object released here.
+      ' The pen and the path are the only objects released here.
       pen.Dispose()
+      path.Dispose()
     End Sub
 
   End Class
@@ -142,6 +143,7 @@ Namespace Grasshopper.Kernel
       Dim pen As Pen = New Pen(Color.FromArgb(85, 85, 85), 1.0F)
 
       graphics.DrawPath(pen, path)
+      path.Dispose()
 
       ' A UI scale of zero or less counts as 1, so the division below never divides by zero or
       ' flips the sign.
@@ -224,6 +226,7 @@ Namespace Grasshopper.Kernel
       Dim pen As Pen = New Pen(Color.FromArgb(85, 85, 85), 1.0F)
 
       graphics.DrawPath(pen, path)
+      path.Dispose()
 
       Dim scale As Single = If(GH_GraphicsUtil.UiScale <= 0, 1.0F, GH_GraphicsUtil.UiScale)
       Dim font_size As Single = 7.0F / scale
