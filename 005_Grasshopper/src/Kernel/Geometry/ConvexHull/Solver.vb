@@ -105,6 +105,7 @@ Namespace Grasshopper.Kernel.Geometry.ConvexHull
           End If
         Next
 
+        If p_candid < 0 Then Return False
         p_curr = p_candid
         flags(p_curr) = True
         hull.Add(p_curr)
