@@ -184,6 +184,7 @@ Namespace Grasshopper.Kernel.Geometry
       End Get
       Set(value As Node3)
         m_nodes(i) = value
+        ExpireSequence()
       End Set
     End Property
     ''' <summary>
@@ -710,14 +711,12 @@ Namespace Grasshopper.Kernel.Geometry
           y1 = (y1 + (0.5 * (DX - DY)))
           z0 = (z0 - (0.5 * (DX - DZ)))
           z1 = (z1 + (0.5 * (DX - DZ)))
-        End If
-        If ((DY >= DX) AndAlso (DY >= DZ)) Then
+        ElseIf ((DY >= DX) AndAlso (DY >= DZ)) Then
           x0 = (x0 - (0.5 * (DY - DX)))
           x1 = (x1 + (0.5 * (DY - DX)))
           z0 = (z0 - (0.5 * (DY - DZ)))
           z1 = (z1 + (0.5 * (DY - DZ)))
-        End If
-        If ((DZ >= DX) AndAlso (DZ >= DY)) Then
+        ElseIf ((DZ >= DX) AndAlso (DZ >= DY)) Then
           x0 = (x0 - (0.5 * (DZ - DX)))
           x1 = (x1 + (0.5 * (DZ - DX)))
           y0 = (y0 - (0.5 * (DZ - DY)))
