@@ -43,7 +43,7 @@ Namespace Grasshopper.Kernel.Geometry
 
         For t As Integer = 0 To 100
           ' t / 100 is floating division, giving 101 parameters from 0 to 1.
-          Dim param As Double = interval.ParameterAt(t / 100)
+          Dim param As Double = curve.SpanDomain(s).ParameterAt(t / 100)
           Dim point As Point3d = curve.PointAt(param)
 
           ' Only consecutive repeats are dropped. Z is discarded when the point becomes a PointF.
