@@ -262,7 +262,8 @@ Namespace Grasshopper.Kernel.Geometry
         ' add element to list of elements
         m_elements.Add(element)
         ' determine if subdivision is required
-        If m_elements.Count > Limit Then
+        ' A box narrower than 2 * tol on every axis is not split, since its halves would be widened back.
+        If m_elements.Count > Limit AndAlso (m_box.Diagonal.X >= 2 * tol OrElse m_box.Diagonal.Y >= 2 * tol OrElse m_box.Diagonal.Z >= 2 * tol) Then
           SubDivide()
           ' subdivide and redistribute
         End If
