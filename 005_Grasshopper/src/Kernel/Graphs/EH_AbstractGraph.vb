@@ -44,6 +44,7 @@ Namespace Grasshopper.Kernel.Graphs
         Public Overridable Function Duplicate() As IEH_Graph Implements IEH_Graph.Duplicate
             Dim dup As EH_AbstractGraph = CreateDerivedDuplicate()
             If dup Is Nothing Then Throw New Exception("Graph duplication failed")
+            dup.ClearGrips()
             dup.CreateGrips()
 
             ' Name and description are copied last, so they overwrite whatever
