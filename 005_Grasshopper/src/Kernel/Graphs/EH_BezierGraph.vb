@@ -170,6 +170,7 @@ Public Class EH_BezierGraph
 
   Public Overrides Function Read(ByVal reader As GH_IO.Serialization.GH_IReader) As Boolean
     ClearGrips()
+    ClearCaches()
     c0_x = reader.GetDouble("cpx", 0)
     c0_y = reader.GetDouble("cpy", 0)
     c1_x = reader.GetDouble("cpx", 1)
