@@ -41,6 +41,7 @@ Namespace Grasshopper.Kernel
 
       ' Name and description are copied here, so CreateDerivedDuplicate does not have to carry
       ' them over.
+      Call Dup.ClearGrips()
       Call Dup.CreateGrips()
       Dup.m_name = m_name
       Dup.m_desc = m_desc
