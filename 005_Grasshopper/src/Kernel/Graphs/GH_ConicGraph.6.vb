@@ -277,6 +277,7 @@ Namespace Grasshopper.Kernel.Graphs
     Public Overrides Function Read(ByVal reader As GH_IO.Serialization.GH_IReader) As Boolean
       ' Clearing first keeps a single grip, rebuilt at the loaded values.
       ClearGrips()
+      Me.DestroyCurve()
       Cx = reader.GetDouble("Cx")
       Cy = reader.GetDouble("Cy")
       CreateGrips()
