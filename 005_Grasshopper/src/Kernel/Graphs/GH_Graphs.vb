@@ -74,24 +74,26 @@ Namespace Grasshopper.Kernel.Graphs
       Dim gy As PointF = GH_GraphGrip.CreateAt(Me, 0.0, New PointF(reg.Left, reg.Top), cnt.Domain, cnt.Range, cnt.ScreenBounds).ScreenLocation
 
       Dim gi As New GH_GraphDrawInstruction
-      Using gl As GraphicsPath = New GraphicsPath, gr As GraphicsPath = GH_GraphicsUtil.EggShellPath(gl, 1.0F)
+      Using gl As GraphicsPath = New GraphicsPath
         gl.AddLines(New PointF() {gx, gp(0)})
-        gr.AddLines(New PointF() {gy, gp(0)})
+        Using gr As GraphicsPath = GH_GraphicsUtil.EggShellPath(gl, 1.0F)
+          gr.AddLines(New PointF() {gy, gp(0)})
 
-        ' The outline and fill get clones because gl and gr are disposed at End Using.
-        gi.OutlinePath = gr.Clone
-        gi.Outline = gi.OutlinePath
-        ' Pens and brushes are created on every call and returned inside gi; nothing here disposes
-        ' them.
-        gi.OutlinePen_Feint = New Pen(GH_GraphicsUtil.OutlineColour(Color.White, 255), 2.0F)
-        gi.OutlinePen_Faint = New Pen(GH_GraphicsUtil.OutlineColour(Color.White, 148), 2.0F)
-        gi.OutlinePen_Medium = New Pen(GH_GraphicsUtil.OutlineColour(Color.White, 255), 2.0F)
+          ' The outline and fill get clones because gl and gr are disposed at End Using.
+          gi.OutlinePath = gr.Clone
+          gi.Outline = gi.OutlinePath
+          ' Pens and brushes are created on every call and returned inside gi; nothing here disposes
+          ' them.
+          gi.OutlinePen_Feint = New Pen(GH_GraphicsUtil.OutlineColour(Color.White, 255), 2.0F)
+          gi.OutlinePen_Faint = New Pen(GH_GraphicsUtil.OutlineColour(Color.White, 148), 2.0F)
+          gi.OutlinePen_Medium = New Pen(GH_GraphicsUtil.OutlineColour(Color.White, 255), 2.0F)
 
-        gi.FillPath = gr.Clone
-        gi.Fill = gi.FillPath
-        gi.FillBrush_Feint = New SolidBrush(Color.FromArgb(20, 240, 240, 240))
-        gi.FillBrush_Faint = New SolidBrush(Color.FromArgb(75, 255, 255, 255))
-        gi.FillBrush_Medium = New SolidBrush(Color.FromArgb(100, 255, 255, 255))
+          gi.FillPath = gr.Clone
+          gi.Fill = gi.FillPath
+          gi.FillBrush_Feint = New SolidBrush(Color.FromArgb(20, 240, 240, 240))
+          gi.FillBrush_Faint = New SolidBrush(Color.FromArgb(75, 255, 255, 255))
+          gi.FillBrush_Medium = New SolidBrush(Color.FromArgb(100, 255, 255, 255))
+        End Using
       End Using
 
       Return gi
@@ -184,15 +186,7 @@ Namespace Grasshopper.Kernel.Graphs
 
     Public Overrides Function GDI_GraphPath(ByVal reg As RectangleF) As PointF()
       Dim C As NurbsCurve = Curve()
-      ' 256 segments with both ends included give 257 parameters, and so 257 path points.
-      Dim parameters() As Double = C.DivideByCount(256, True)
-      Dim A As New List(Of PointF)
-      For Each t As Double In parameters
-        Dim P As Point3d = C.PointAt(t)
-        A.Add(New PointF(P.X, P.Y))
-      Next
-
-      Return A.ToArray
+      Return CurveToPoints(C, reg, 5, True)
     End Function
     Public Overrides Function ValueAt(ByVal t As Double) As Double
       Return 0
