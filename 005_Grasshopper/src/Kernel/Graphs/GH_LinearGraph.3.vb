@@ -87,6 +87,8 @@ Namespace Grasshopper.Kernel.Graphs
       Dim law As New Line(New Point3d(0.0, B, 0.0), New Point3d(1.0, A + B, 0.0))
       Dim Pt0 As Point3d = law.ClosestPoint(New Point3d(x0, y0, 0.0), False)
       Dim Pt1 As Point3d = law.ClosestPoint(New Point3d(x1, y1, 0.0), False)
+      ' If both grips land on the same point, they go to the line's defining points instead.
+      If Pt0.DistanceTo(Pt1) = 0.0 Then Pt0 = law.From : Pt1 = law.To
 
       x0 = Pt0.X : y0 = Pt0.Y
       x1 = Pt1.X : y1 = Pt1.Y
@@ -150,6 +152,7 @@ Namespace Grasshopper.Kernel.Graphs
         Dim _Grip0 As Point3d = New Point3d(x0, y0, 0.0)
         Dim _Grip1 As Point3d = New Point3d(x1, y1, 0.0)
         Dim _test_line As Line = New Line(_Grip0, _Grip1)
+        If _test_line.Length = 0.0 Then _test_line = New Line(New Point3d(0.0, B, 0.0), New Point3d(1.0, A + B, 0.0))
         Dim _mid_point As Point3d = _test_line.PointAt(0.5)
         ' Scales the grip segment about its midpoint to a length of 3 so it overshoots the unit
         ' region. The default grips are about 0.707 apart, which gives a factor of about 4.24.
