@@ -17,7 +17,9 @@ Namespace Grasshopper.Kernel
 		Private Function ResolveGrasshopper() As AssemblyDefinition
 			If (_grasshopperAssembly Is Nothing) Then
 				SyncLock _syncLock
-					_grasshopperAssembly = AssemblyDefinition.ReadAssembly(System.Reflection.Assembly.GetExecutingAssembly().Location)
+					If (_grasshopperAssembly Is Nothing) Then
+						_grasshopperAssembly = AssemblyDefinition.ReadAssembly(System.Reflection.Assembly.GetExecutingAssembly().Location)
+					End If
 				End SyncLock
 			End If
 			Return _grasshopperAssembly
