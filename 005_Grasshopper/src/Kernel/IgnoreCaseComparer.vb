@@ -17,7 +17,7 @@ Friend Class IgnoreCaseComparer
     End Function
 
     Public Function GetHashCode1(obj As String) As Integer Implements IEqualityComparer(Of String).GetHashCode
-        Return obj.GetHashCode()
+        Return StringComparer.OrdinalIgnoreCase.GetHashCode(obj)
     End Function
 
 End Class
