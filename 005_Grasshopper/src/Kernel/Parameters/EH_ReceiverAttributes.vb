@@ -40,6 +40,7 @@ Namespace Grasshopper.Kernel.Parameters
                 End If
 
                 MyBase.m_Owner = CType(value, EH_Receiver)
+                m_Receiver = CType(value, EH_Receiver)
             End Set
         End Property
 
