@@ -92,7 +92,7 @@ Namespace Grasshopper.Kernel.Parameters
 
         ''' <summary>
         ''' Replaces object wrappers in place. A wrapper with no value becomes a null item, and a
-        ''' wrapper around goo becomes that goo. Any other wrapper is passed whole to
+        ''' wrapper around goo becomes that goo. Any other wrapper has its value passed to
         ''' GH_Convert.ToGoo and is replaced only if that returns something; otherwise it stays as
         ''' it is. Items that are not wrappers are never touched. A null tree is ignored.
         ''' </summary>
@@ -113,8 +113,8 @@ Namespace Grasshopper.Kernel.Parameters
                             If TypeOf wrapper.Value Is IGH_Goo Then
                                 data.Branches(branch)(item) = CType(wrapper.Value, IGH_Goo)
                             Else
-                                ' The argument here is the wrapper item itself, not wrapper.Value.
-                                Dim goo As IGH_Goo = GH_Convert.ToGoo(data.Branches(branch)(item))
+                                ' The argument here is wrapper.Value, not the wrapper item itself.
+                                Dim goo As IGH_Goo = GH_Convert.ToGoo(wrapper.Value)
 
                                 If Not goo Is Nothing Then
                                     data.Branches(branch)(item) = goo
