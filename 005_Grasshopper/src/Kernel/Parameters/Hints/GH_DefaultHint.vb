@@ -9,11 +9,12 @@ Public Class GH_DefaultHint
     Implements IGH_TypeHint
 
     Public Function Cast(ByVal data As Object, <Runtime.InteropServices.Out()> ByRef target As Object) As Boolean Implements IGH_TypeHint.Cast
-        ' Nothing and non-goo data both succeed, with target left as the caller passed it.
+        ' Nothing succeeds with target left as the caller passed it; non-goo data is passed on as is.
         If data Is Nothing Then
             Return True
         End If
         If Not (TypeOf data Is IGH_Goo) Then
+            target = data
             Return True
         End If
         Dim goo As IGH_Goo = CType(data, IGH_Goo)
