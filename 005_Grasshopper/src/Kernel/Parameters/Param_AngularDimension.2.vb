@@ -48,8 +48,10 @@ Namespace Grasshopper.Kernel.Parameters
       ' Escape, an empty pick or any other result is reported as cancel.
       If go.Get() <> Input.GetResult.Object Then Return GH_GetterResult.cancel
 
-      ' Any other annotation kind is wrapped as Nothing and still reported as success.
-      value = New GH_AngularDimension(TryCast(go.[Object](0).Geometry(), AngularDimension))
+      ' Any other annotation kind casts to Nothing and is reported as cancel.
+      Dim angular As AngularDimension = TryCast(go.[Object](0).Geometry(), AngularDimension)
+      If angular Is Nothing Then Return GH_GetterResult.cancel
+      value = New GH_AngularDimension(angular)
 
       Return GH_GetterResult.success
     End Function
@@ -66,9 +68,8 @@ Namespace Grasshopper.Kernel.Parameters
       ' At least one object and no upper limit, since a maximum of 0 means unbounded.
       If go.GetMultiple(1, 0) <> Input.GetResult.Object Then Return GH_GetterResult.cancel
 
-      ' Every pick yields a wrapper, including picks that are not angular dimensions and cast to
-      ' Nothing.
-      values.AddRange(go.Objects().Select(Function(objRef) New GH_AngularDimension(TryCast(objRef.Geometry(), AngularDimension))))
+      ' Picks that are not angular dimensions cast to Nothing and are skipped.
+      values.AddRange(go.Objects().Select(Function(objRef) TryCast(objRef.Geometry(), AngularDimension)).Where(Function(ad) ad IsNot Nothing).Select(Function(ad) New GH_AngularDimension(ad)))
 
       Return GH_GetterResult.success
     End Function
