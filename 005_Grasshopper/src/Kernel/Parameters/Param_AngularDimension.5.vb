@@ -66,10 +66,10 @@ Namespace Grasshopper.Kernel.Parameters
     End Function
 
     ''' <summary>
-    ''' Wraps GH_AngularDimension input in a new goo; any other data returns Nothing here.
+    ''' Wraps AngularDimension input in a new goo; any other data returns Nothing here.
     ''' </summary>
     Protected Overrides Function PreferredCast(data As Object) As GH_AngularDimension
-      If TypeOf data Is GH_AngularDimension Then
+      If TypeOf data Is AngularDimension Then
         Return New GH_AngularDimension(CType(data, AngularDimension))
       End If
       Return Nothing
