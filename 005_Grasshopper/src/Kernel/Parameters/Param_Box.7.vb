@@ -21,8 +21,8 @@ Namespace Grasshopper.Kernel.Parameters
         End Function
 
         ''' <summary>
-        ''' Every result other than success is returned as nothing. A cancelled draw therefore ends
-        ''' the plural loop below instead of cancelling it.
+        ''' Every result other than success and nothing is returned as cancel. A cancelled draw therefore
+        ''' cancels the plural loop below instead of ending it.
         ''' </summary>
         Protected Overrides Function Prompt_Singular(ByRef value As GH_Types.GH_Box) As IRhinoCommand.result
             Dim go As New MArgsRhinoGetBox
@@ -39,7 +39,7 @@ Namespace Grasshopper.Kernel.Parameters
                 Case IRhinoCommand.result.nothing
                     Return IRhinoCommand.result.nothing
                 Case Else
-                    Return IRhinoCommand.result.nothing
+                    Return IRhinoCommand.result.cancel
             End Select
 
             value = New GH_Types.GH_Box
@@ -80,6 +80,7 @@ Namespace Grasshopper.Kernel.Parameters
                     Case IRhinoCommand.result.nothing
                         Exit While
                     Case IRhinoCommand.result.cancel
+                        GH_InstanceServer.ActiveConduit.ClearTemporaryGeometry()
                         Return IRhinoCommand.result.cancel
                 End Select
             End While
