@@ -48,9 +48,10 @@ Namespace Grasshopper.Kernel.Parameters
       If go.Get() <> Input.GetResult.Object Then Return GH_GetterResult.cancel
 
 
-      ' Nothing when the picked annotation is not a centermark; value is still assigned and
-      ' success returned.
-      rc.Value = TryCast(go.Object(0).Geometry(), Centermark)
+      ' Nothing when the picked annotation is not a centermark; such a pick counts as cancel.
+      Dim mark As Centermark = TryCast(go.Object(0).Geometry(), Centermark)
+      If mark Is Nothing Then Return GH_GetterResult.cancel
+      rc.Value = mark
       value = rc
 
       Return GH_GetterResult.success
