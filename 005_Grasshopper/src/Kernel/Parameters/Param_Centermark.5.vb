@@ -65,10 +65,10 @@ Namespace Grasshopper.Kernel.Parameters
     End Function
 
     ''' <summary>
-    ''' Wraps GH_Centermark input in a new goo; any other data returns Nothing here.
+    ''' Wraps Centermark input in a new goo; any other data returns Nothing here.
     ''' </summary>
     Protected Overrides Function PreferredCast(data As Object) As GH_Centermark
-      If TypeOf data Is GH_Centermark Then
+      If TypeOf data Is Centermark Then
         Return New GH_Centermark(CType(data, Centermark))
       End If
       Return Nothing
