@@ -90,7 +90,7 @@ Namespace Grasshopper.Kernel.Parameters
       Dim picker As New GUI.GH_ColourPicker()
       picker.AllowNumericInput = False
       ' The picker starts at the first persistent colour, or White when nothing is stored.
-      If m_data_persistent.Count > 0 Then
+      If m_data_persistent.Count > 0 AndAlso m_data_persistent(0) IsNot Nothing Then
         picker.Colour = m_data_persistent(0).Value
       Else
         picker.Colour = Color.White
