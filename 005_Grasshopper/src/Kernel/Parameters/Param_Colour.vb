@@ -287,7 +287,8 @@ Namespace Grasshopper.Kernel.Parameters
 #Region "IGH_AutocompleteAwareParam"
 
     Private Sub IGH_AutocompleteAwareParam_SourceWireConnected(source As IGH_Param) Implements IGH_AutocompleteAwareParam.SourceWireConnected
-      If TypeOf source Is GH_ValueList Then
+      If Me.HasNamedValues AndAlso TypeOf source Is GH_ValueList Then
+        DirectCast(source, GH_ValueList).ListItems.Clear()
         Me.PopulateValueList(DirectCast(source, GH_ValueList))
       End If
     End Sub
