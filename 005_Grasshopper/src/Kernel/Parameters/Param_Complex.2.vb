@@ -41,12 +41,14 @@ Namespace Grasshopper.Kernel.Parameters
       Return New GH_Variant(T.Value)
     End Function
     ''' <summary>
-    ''' Only a complex variant converts back. Nothing, or any other variant type such as a real
-    ''' number, yields Nothing.
+    ''' Complex, real and integer variants convert back; real and integer values get a zero
+    ''' imaginary part. Nothing, or any other variant type, yields Nothing.
     ''' </summary>
     Protected Overrides Function ConvertVar2T(var As GH_Variant) As GH_ComplexNumber
       If var Is Nothing Then Return Nothing
       If var.Type = GH_VariantType.complex Then Return New GH_ComplexNumber(var._Complex)
+      If var.Type = GH_VariantType.double Then Return New GH_ComplexNumber(New Complex(var._Double, 0.0))
+      If var.Type = GH_VariantType.int Then Return New GH_ComplexNumber(New Complex(var._Int, 0.0))
 
       Return Nothing
     End Function
