@@ -804,14 +804,18 @@ Namespace Grasshopper.Kernel.Parameters
       'Add menu handlers for closing and auto-opening the structure.
       AddMenuCloseHandlers(menu)
       ' Only leaves under these items get the mouse-down handler. as_EastAsian sits inside
-      ' as_Main, so its leaves are reached by both calls. Leaves under the eastern, northern and
-      ' southern European lists and under South America are not reached by these calls.
+      ' as_Main, so its leaves are reached by both calls. Leaves under every European list and
+      ' under South America are reached as well.
       AddMenuItemHandlers(as_Main)
       AddMenuItemHandlers(af)
       AddMenuItemHandlers(au)
       AddMenuItemHandlers(as_EastAsian)
       AddMenuItemHandlers(em_WestEuropean)
+      AddMenuItemHandlers(em_EastEuropean)
+      AddMenuItemHandlers(em_NorthEuropean)
+      AddMenuItemHandlers(em_SouthEuropean)
       AddMenuItemHandlers(na)
+      AddMenuItemHandlers(sa)
     End Sub
 
     ''' <summary>
