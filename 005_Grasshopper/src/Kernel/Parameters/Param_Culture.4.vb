@@ -93,7 +93,7 @@ Namespace Grasshopper.Kernel.Parameters
       ' That avoids an empty undo record and a needless re-solve. With zero or several items, the
       ' replacement always goes ahead.
       If PersistentDataCount = 1 Then
-        If PersistentData.FirstItem(False).Value IsNot Nothing AndAlso PersistentData.FirstItem(False).Value.LCID = CultureInfo.InvariantCulture.LCID Then Return
+        If PersistentData.FirstItem(False) IsNot Nothing AndAlso PersistentData.FirstItem(False).Value IsNot Nothing AndAlso PersistentData.FirstItem(False).Value.LCID = CultureInfo.InvariantCulture.LCID Then Return
       End If
 
       ' The undo record is taken before Clear so it captures the old values. ExpireSolution comes
@@ -111,7 +111,7 @@ Namespace Grasshopper.Kernel.Parameters
       ' Same short-circuit as the invariant case: one stored item already equal to 1033 means
       ' nothing to record or recompute.
       If PersistentDataCount = 1 Then
-        If PersistentData.FirstItem(False).Value IsNot Nothing AndAlso PersistentData.FirstItem(False).Value.LCID = default_culture.LCID Then Return
+        If PersistentData.FirstItem(False) IsNot Nothing AndAlso PersistentData.FirstItem(False).Value IsNot Nothing AndAlso PersistentData.FirstItem(False).Value.LCID = default_culture.LCID Then Return
       End If
 
       ' Record, clear, append, expire, in the same order and for the same reason as
