@@ -54,7 +54,7 @@ Namespace Grasshopper.Kernel.Parameters
       ' count falls through and replaces everything.
       If PersistentDataCount = 1 Then
         Dim first = PersistentData.FirstItem(False)
-        If first.Value IsNot Nothing Then
+        If first IsNot Nothing AndAlso first.Value IsNot Nothing Then
           If first.Value.LCID = CultureInfo.InvariantCulture.LCID Then Return
         End If
       End If
@@ -78,7 +78,7 @@ Namespace Grasshopper.Kernel.Parameters
 
       If PersistentDataCount = 1 Then
         Dim first = PersistentData.FirstItem(False)
-        If first.Value IsNot Nothing Then
+        If first IsNot Nothing AndAlso first.Value IsNot Nothing Then
           If first.Value.LCID = default_culture.LCID Then Return
         End If
       End If
@@ -203,6 +203,7 @@ Namespace Grasshopper.Kernel.Parameters
           e.Handled = True
           ' Clearing happens before parsing. Text that fails to convert, including an empty box,
           ' therefore leaves the parameter with no persistent value, not the previous one.
+          RecordPersistentDataEvent("Set Culture")
           PersistentData.Clear()
 
           ' This stays Nothing when conversion fails. Only a successful conversion appends a
