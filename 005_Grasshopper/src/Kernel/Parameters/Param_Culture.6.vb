@@ -138,6 +138,7 @@ Namespace Grasshopper.Kernel.Parameters
           ' The old value is cleared before the text is parsed. Text that does not parse leaves
           ' the parameter with no persistent data at all, not with the previous value, and the
           ' change is still announced and the solution still expired.
+          RecordPersistentDataEvent($"设置{TypeName}")
           PersistentData.Clear()
           Dim culture As CultureInfo = Nothing
           If GH_Convert.ToCulture(text, culture, GH_Conversion.Secondary) Then
