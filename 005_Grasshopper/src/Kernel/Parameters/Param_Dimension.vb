@@ -29,7 +29,7 @@ Namespace Grasshopper.Kernel.Parameters
     End Function
 
     Protected Overrides Function PreferredCast(ByVal data As Object) As Types.GH_LinearDimension
-      If TypeOf data Is Types.GH_LinearDimension Then
+      If TypeOf data Is LinearDimension Then
         Return New Types.GH_LinearDimension(CType(data, LinearDimension))
       End If
       Return Nothing
@@ -199,7 +199,7 @@ Namespace Grasshopper.Kernel.Parameters
     End Function
 
     Protected Overrides Function PreferredCast(ByVal data As Object) As Types.GH_OrdinateDimension
-      If TypeOf data Is Types.GH_OrdinateDimension Then
+      If TypeOf data Is OrdinateDimension Then
         Return New Types.GH_OrdinateDimension(CType(data, OrdinateDimension))
       End If
       Return Nothing
@@ -343,7 +343,7 @@ Namespace Grasshopper.Kernel.Parameters
     End Function
 
     Protected Overrides Function PreferredCast(ByVal data As Object) As Types.GH_RadialDimension
-      If TypeOf data Is Types.GH_RadialDimension Then
+      If TypeOf data Is RadialDimension Then
         Return New Types.GH_RadialDimension(CType(data, RadialDimension))
       End If
       Return Nothing
