@@ -303,6 +303,7 @@ Namespace Grasshopper.Kernel.Parameters
       ' All watchers are disposed first, so later events cannot fire again until the next
       ' collection rebuilds them.
       DestroyFileWatchers()
+      If Not Me.ExpireOnFileEvent Then Return
 
       ' The parameter is expired without an immediate recompute, then a new solution is scheduled
       ' on the owning document when there is one.
