@@ -77,7 +77,7 @@ Public Class Param_FilePath
     ' For example, "Images|*.png;*.jpg|All|*.*" gives "Images" with .png and .jpg, and "All" with
     ' .*.
     Dim list = FileFilter.Split("|"c)
-    For i = 0 To list.Count - 1 Step 2
+    For i = 0 To list.Count - 2 Step 2
       Dim name = list(i)
       Dim exts As New List(Of String)
       For Each ex In list(i + 1).Split(";"c)
@@ -176,7 +176,7 @@ Public Class Param_FilePath
 
   Private Sub Menu_SingleExistingItemClicked(ByVal sender As System.Object, ByVal e As EventArgs)
 
-    Dim fd = New Eto.Forms.OpenFileDialog() With {
+    Using fd = New Eto.Forms.OpenFileDialog() With {
       .Title = PickOneOldFile,
       .MultiSelect = False,
       .CheckFileExists = True
@@ -193,12 +193,13 @@ Public Class Param_FilePath
       OnObjectChanged(GH_ObjectEventType.PersistentData)
       ExpireSolution(True)
     End If
+    End Using
   End Sub
 
   Private Sub Menu_SingleNewItemClicked(ByVal sender As System.Object, ByVal e As EventArgs)
 
     ' CheckFileExists is off, so a path that doesn't exist yet can be named.
-    Dim sfd = New Eto.Forms.SaveFileDialog() With {
+    Using sfd = New Eto.Forms.SaveFileDialog() With {
       .Title = PickOneNewFile,
       .CheckFileExists = False
     }
@@ -211,11 +212,12 @@ Public Class Param_FilePath
       OnObjectChanged(GH_ObjectEventType.PersistentData)
       ExpireSolution(True)
     End If
+    End Using
   End Sub
 
   Private Sub Menu_MultipleItemClicked(ByVal sender As System.Object, ByVal e As EventArgs)
 
-    Dim fd = New Eto.Forms.OpenFileDialog() With {
+    Using fd = New Eto.Forms.OpenFileDialog() With {
       .Title = PickMultipleOldFiles,
       .MultiSelect = True
     }
@@ -232,11 +234,12 @@ Public Class Param_FilePath
       OnObjectChanged(GH_ObjectEventType.PersistentData)
       ExpireSolution(True)
     End If
+    End Using
   End Sub
 
   Private Sub Menu_SingleDirectoryClicked(ByVal sender As System.Object, ByVal e As EventArgs)
 
-    Dim sfd = New Eto.Forms.SelectFolderDialog() With {
+    Using sfd = New Eto.Forms.SelectFolderDialog() With {
       .Title = PickOneDirectory
     }
     ' With exactly one stored path, the dialog opens in that path's folder. The first non-blank
@@ -259,6 +262,7 @@ Public Class Param_FilePath
       OnObjectChanged(GH_ObjectEventType.PersistentData)
       ExpireSolution(True)
     End If
+    End Using
   End Sub
 
 #End Region
@@ -317,6 +321,7 @@ Public Class Param_FilePath
     ' Watchers are disposed first so that later events cannot retrigger. The new solution's data
     ' collection rebuilds them.
     DestroyFileWatchers()
+    If Not ExpireOnFileEvent Then Return
     ExpireSolution(False)
     Dim doc = OnPingDocument()
     ' ExpireSolution(False) alone doesn't recompute. The document is asked for a new solution.
