@@ -116,6 +116,8 @@ Namespace Grasshopper.Kernel.Parameters
         Attributes.GetTopLevel.ExpireLayout()
         Instances.InvalidateCanvas()
       End If
+      ' A new solution rebuilds the watchers, or removes them when synchronising is off.
+      ExpireSolution(True)
     End Sub
 
     Protected Overrides Function Menu_CustomSingleValueItem() As ToolStripMenuItem
