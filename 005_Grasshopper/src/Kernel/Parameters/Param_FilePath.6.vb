@@ -98,6 +98,7 @@ Namespace Grasshopper.Kernel.Parameters
                 Me.Attributes.GetTopLevel.ExpireLayout()
                 Instances.InvalidateCanvas()
             End If
+            Me.ExpireSolution(True)
         End Sub
 
         Protected Overrides Function Menu_CustomSingleValueItem() As ToolStripMenuItem
@@ -111,7 +112,7 @@ Namespace Grasshopper.Kernel.Parameters
         End Function
 
         Private Sub Menu_SingleItemClicked(ByVal sender As Object, ByVal e As EventArgs)
-            Dim dialog As OpenFileDialog = New OpenFileDialog()
+            Using dialog As OpenFileDialog = New OpenFileDialog()
             dialog.Multiselect = False
             ' The OpenFileDialog Filter setter throws ArgumentException unless the string has the
             ' "Label|pattern" pairs form.
@@ -129,9 +130,10 @@ Namespace Grasshopper.Kernel.Parameters
                 Me.OnObjectChanged(GH_ObjectEventType.PersistentData)
                 Me.ExpireSolution(True)
             End If
+            End Using
         End Sub
         Private Sub Menu_MultipleItemClicked(ByVal sender As Object, ByVal e As EventArgs)
-            Dim dialog As OpenFileDialog = New OpenFileDialog()
+            Using dialog As OpenFileDialog = New OpenFileDialog()
             dialog.Multiselect = True
             dialog.Filter = FileFilter
 
@@ -145,6 +147,7 @@ Namespace Grasshopper.Kernel.Parameters
                 Me.OnObjectChanged(GH_ObjectEventType.PersistentData)
                 Me.ExpireSolution(True)
             End If
+            End Using
         End Sub
 
 #End Region
