@@ -140,7 +140,7 @@ Public Class Param_GenericObject
 					ElseIf (TypeOf (wrapper.Value) Is IGH_Goo) Then
 						data.Branches(p)(i) = CType(wrapper.Value, IGH_Goo)
 					Else
-						Dim goo As IGH_Goo = GH_Convert.ToGoo(data.Branches(p)(i))
+						Dim goo As IGH_Goo = GH_Convert.ToGoo(wrapper.Value)
 						If (goo IsNot Nothing) Then
 							data.Branches(p)(i) = goo
 						End If
