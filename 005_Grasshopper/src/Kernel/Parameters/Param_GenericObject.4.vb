@@ -123,7 +123,7 @@ Namespace Grasshopper.Kernel.Parameters
             ElseIf (TypeOf (wrapper.Value) Is IGH_Goo) Then
               data.Branches(i)(j) = DirectCast(wrapper.Value, IGH_Goo)
             Else
-              Dim goo As IGH_Goo = GH_Convert.ToGoo(data.Branches(i)(j))
+              Dim goo As IGH_Goo = GH_Convert.ToGoo(wrapper.Value)
               If goo IsNot Nothing Then
                 data.Branches(i)(j) = goo
               End If
