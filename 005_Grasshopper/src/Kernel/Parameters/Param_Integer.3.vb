@@ -54,10 +54,12 @@ Namespace Grasshopper.Kernel.Parameters
     ''' </summary>
     ''' <returns>An instance of <see cref="GH_Integer"/>.</returns>
     Protected Overrides Function PreferredCast(data As Object) As GH_Integer
-      ' Gives Nothing only for null input. Any other object gives a new GH_Integer built without
-      ' reading from data.
+      ' Gives Nothing for null input or input that cannot be cast. Any other object gives a new
+      ' GH_Integer holding the value cast from data.
       If data Is Nothing Then Return Nothing
-      Return New GH_Integer
+      Dim result As New GH_Integer
+      If result.CastFrom(data) Then Return result
+      Return Nothing
     End Function
 
     ''' <summary>
