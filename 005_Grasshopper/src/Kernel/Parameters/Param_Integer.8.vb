@@ -131,7 +131,7 @@ Public Class Param_Integer
           Else
             ' A non-numeric result becomes zero instead of being dropped, which keeps list lengths
             ' matched downstream.
-            Me.AddRuntimeMessage(EH_RuntimeMessageLevel.Warning, String.Format("Expression did not return a numeric value for: {0}", m_VolatileData(iCurrent)))
+            Me.AddRuntimeMessage(EH_RuntimeMessageLevel.Warning, String.Format("Expression did not return a numeric value for: {0}", oBranch(iCurrent)))
             oBranch(iCurrent).Value = 0
           End If
         Next
