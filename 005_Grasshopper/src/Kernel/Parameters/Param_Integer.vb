@@ -497,8 +497,10 @@ Namespace Grasshopper.Kernel.Parameters
     ''' </summary>
     ''' <param name="source">The source parameter that has been connected.</param>
     Private Sub SourceWireConnected(source As IGH_Param) Implements IGH_AutocompleteAwareParam.SourceWireConnected
-      ' Only value lists and number sliders are populated. Other sources are left untouched.
-      If TypeOf source Is GH_ValueList Then
+      ' Only value lists (when there are named values) and number sliders are populated. Other
+      ' sources are left untouched.
+      If HasNamedValues AndAlso TypeOf source Is GH_ValueList Then
+        DirectCast(source, GH_ValueList).ListItems.Clear()
         PopulateValueList(DirectCast(source, GH_ValueList))
       End If
 
