@@ -159,9 +159,8 @@ Namespace Grasshopper.Kernel.Parameters
       ' With nothing collected the result is cancel and value is left unchanged.
       If rc.Count = 0 Then Return GH_GetterResult.cancel
 
-      ' The new intervals are appended to the caller's list rather than replacing it, so value
-      ' must already exist.
-      value.AddRange(rc)
+      ' The new intervals replace the caller's list.
+      value = rc
       Return GH_GetterResult.success
     End Function
     Protected Overrides Function Menu_CustomSingleValueItem() As ToolStripMenuItem
