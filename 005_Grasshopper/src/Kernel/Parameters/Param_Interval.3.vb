@@ -32,7 +32,9 @@ Namespace Grasshopper.Kernel.Parameters
     ''' <returns>An instance of <see cref="GH_Interval"/>.</returns>
     Protected Overrides Function PreferredCast(data As Object) As GH_Interval
       If data Is Nothing Then Return Nothing
-      Return New GH_Interval
+      Dim interval As New GH_Interval
+      If interval.CastFrom(data) Then Return interval
+      Return Nothing
     End Function
 
     ''' <summary>
