@@ -50,15 +50,14 @@ Namespace Grasshopper.Kernel.Parameters
     Protected Function Prompt_Number(prompt As String, ByRef value As Double, Optional [default] As Double = [Double].NaN) As GH_GetterResult
       Dim gn = New Rhino.Input.Custom.GetNumber
       gn.SetCommandPrompt(prompt)
-      ' A default is offered only when it is a valid number. A NaN default means Enter is not
-      ' accepted as input.
+      ' A default is offered only when it is a valid number. Without one, Enter gives accept.
+      gn.AcceptNothing(True)
       If RhinoMath.IsValidDouble([default]) Then
-        gn.AcceptNothing(True)
         gn.SetDefaultNumber([default])
       End If
       Dim rc = gn.Get()
-      ' Enter on a prompt that offers a default returns accept and puts the default into value.
-      ' This is distinct from success, which means a number was typed.
+      ' Enter on a prompt that offers a default answers that default as a number. Enter on one
+      ' without a default returns accept, distinct from success, and puts NaN into value.
       If rc = Rhino.Input.GetResult.[Nothing] Then
         value = [default]
         Return GH_GetterResult.accept
