@@ -138,8 +138,8 @@ Namespace Grasshopper.Kernel.Parameters
 
       Dim list As New List(Of GH_Interval)
 
-      ' Only accept ends the loop with the collected intervals. Cancel discards everything
-      ' gathered so far.
+      ' Accept or cancel ends the loop with the collected intervals, since an empty Enter at a
+      ' start prompt without a default comes back as cancel.
       Do
         Dim item As GH_Interval = Nothing
         Select Case Prompt_Singular(item)
@@ -150,7 +150,7 @@ Namespace Grasshopper.Kernel.Parameters
           Case GH_GetterResult.accept
             Exit Do
           Case GH_GetterResult.cancel
-            Return GH_GetterResult.cancel
+            Exit Do
 
         End Select
       Loop
