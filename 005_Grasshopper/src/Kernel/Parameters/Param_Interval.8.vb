@@ -20,6 +20,8 @@ Namespace Grasshopper.Kernel.Parameters
     Public Class Param_Interval
         Inherits GH_PersistentParam(Of GH_Interval)
 
+        Private m_acceptNothing As Boolean
+
         Public Sub New()
             MyBase.New(New GH_InstanceDescription("Domain", "Domain", "Contains a collection of numeric domains", "Params", "Primitive"))
         End Sub
@@ -39,7 +41,8 @@ Namespace Grasshopper.Kernel.Parameters
         End Function
 
         ''' <summary>
-        ''' A NaN default means there is no default, so pressing Enter is not allowed. With a valid
+        ''' A NaN default means there is no default, so pressing Enter is not allowed unless a list
+        ''' is being collected, in which case Enter returns accept and writes NaN. With a valid
         ''' default, Enter returns accept (not success) and writes the default into value. Any other
         ''' result, such as Escape, is treated as cancel.
         ''' </summary>
@@ -50,6 +53,7 @@ Namespace Grasshopper.Kernel.Parameters
                 gn.AcceptNothing(True)
                 gn.SetDefaultNumber([default])
             End If
+            If m_acceptNothing Then gn.AcceptNothing(True)
 
             Select Case gn.Get()
                 Case Rhino.Input.GetResult.Nothing
@@ -109,7 +113,10 @@ Namespace Grasshopper.Kernel.Parameters
 
             While True
                 val = Nothing
-                Select Case Prompt_Singular(val)
+                m_acceptNothing = True
+                Dim res As GH_GetterResult = Prompt_Singular(val)
+                m_acceptNothing = False
+                Select Case res
                     Case GH_GetterResult.success : vals.Add(val)
                     Case GH_GetterResult.accept
                         ' Finishing before any domain was entered counts as a cancel, not an empty
