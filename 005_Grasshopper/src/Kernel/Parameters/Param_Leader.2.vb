@@ -47,8 +47,10 @@ Namespace Grasshopper.Kernel.Parameters
       ' Escape, an empty pick or any other result is reported as cancel.
       If go.Get() <> Input.GetResult.Object Then Return GH_GetterResult.cancel
 
-      ' A non-leader annotation is wrapped as Nothing and still reported as success.
-      value = New GH_Leader(TryCast(go.[Object](0).Geometry(), Leader))
+      ' A non-leader annotation is reported as cancel.
+      Dim picked As Leader = TryCast(go.[Object](0).Geometry(), Leader)
+      If picked Is Nothing Then Return GH_GetterResult.cancel
+      value = New GH_Leader(picked)
 
       Return GH_GetterResult.success
     End Function
@@ -65,8 +67,10 @@ Namespace Grasshopper.Kernel.Parameters
       ' At least one object and no upper limit, since a maximum of 0 means unbounded.
       If go.GetMultiple(1, 0) <> Input.GetResult.Object Then Return GH_GetterResult.cancel
 
-      ' Every pick yields a wrapper, including picks that are not leaders and cast to Nothing.
-      values.AddRange(go.Objects().Select(Function(objRef) New GH_Leader(TryCast(objRef.Geometry(), Leader))))
+      ' Picks that are not leaders are skipped; if none remain, the result is cancel.
+      Dim picked = go.Objects().Select(Function(objRef) TryCast(objRef.Geometry(), Leader)).Where(Function(l) l IsNot Nothing).ToList()
+      If picked.Count = 0 Then Return GH_GetterResult.cancel
+      values.AddRange(picked.Select(Function(l) New GH_Leader(l)))
 
       Return GH_GetterResult.success
     End Function
