@@ -69,7 +69,7 @@ Namespace Grasshopper.Kernel.Parameters
         End Sub
 
         Protected Overrides Function PreferredCast(ByVal data As Object) As GH_Light
-            If TypeOf data Is GH_Light Then
+            If TypeOf data Is Light Then
                 Return New GH_Light(CType(data, Rhino.Geometry.Light))
             End If
 
