@@ -62,7 +62,10 @@ Namespace Grasshopper.Kernel.Parameters
 
     Protected Overrides Function Prompt_Singular(ByRef value As GH_Line) As GH_GetterResult
       ' Passes Nothing as the list, so PromptLines gets no list when one line is requested.
-      Return Prompt_Plural(Nothing)
+      Dim lines As List(Of GH_Line) = Nothing
+      Dim rc As GH_GetterResult = Prompt_Plural(lines)
+      If lines IsNot Nothing AndAlso lines.Count > 0 Then value = lines(0)
+      Return rc
     End Function
 
     Protected Overrides Function Prompt_Plural(ByRef values As List(Of GH_Line)) As GH_GetterResult
@@ -89,7 +92,9 @@ Namespace Grasshopper.Kernel.Parameters
       Dim T1 As New Interval
       ' Tolerance is 0.001. T1 receives the normalised line parameters where the line enters and
       ' leaves the box.
-      Rhino.Geometry.Intersect.Intersection.LineBox(L3, B, 0.001, T1)
+      If Not Rhino.Geometry.Intersect.Intersection.LineBox(L3, B, 0.001, T1) Then
+        Return Line.Unset
+      End If
 
       ' The clipped segment runs between those parameters. For a line from (0,0,0) to (10,0,0) and
       ' a box spanning x 2 to 6, the parameters are 0.2 and 0.6, giving (2,0,0) to (6,0,0).
