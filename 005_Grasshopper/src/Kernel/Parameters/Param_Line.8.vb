@@ -115,6 +115,7 @@ Namespace Grasshopper.Kernel.Parameters
 
       ' The start point becomes the base point, so the end pick is drawn as a line from it.
       Dim gPt2 As New MRhinoGetLineEnd(iPromptEnd, gPt1.Point())
+      gPt2.AcceptNothing(True)
 
       Select Case gPt2.GetPoint()
         Case IRhinoGet.result.point
