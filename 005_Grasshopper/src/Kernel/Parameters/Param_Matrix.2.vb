@@ -25,14 +25,20 @@ Namespace Grasshopper.Kernel.Parameters
     End Function
 
     Protected Overrides Function PreferredCast(data As Object) As GH_Matrix
-      ' Gives Nothing only for null input; any other object gives a new empty GH_Matrix.
+      ' Gives Nothing for null input or objects that cannot be cast to a GH_Matrix.
       If data Is Nothing Then Return Nothing
-      Return New GH_Matrix()
+      If TypeOf data Is GH_Matrix Then Return DirectCast(data, GH_Matrix)
+      Dim matrix As New GH_Matrix()
+      If matrix.CastFrom(data) Then Return matrix
+      Return Nothing
     End Function
 
     Protected Overrides Function Prompt_Singular(ByRef value As GH_Matrix) As GH_GetterResult
-      ' Passes Nothing as the list, so PromptMatrix gets no list when one matrix is requested.
-      Return Prompt_Plural(Nothing)
+      ' Prompts through the plural path and keeps the first matrix obtained.
+      Dim values As New List(Of GH_Matrix)
+      Dim rc As GH_GetterResult = Prompt_Plural(values)
+      If rc = GH_GetterResult.success AndAlso values IsNot Nothing AndAlso values.Count > 0 Then value = values(0)
+      Return rc
     End Function
     Protected Overrides Function Prompt_Plural(ByRef value As List(Of GH_Matrix)) As GH_GetterResult
       ' The single and multiple prompts both end up in PromptMatrix.
