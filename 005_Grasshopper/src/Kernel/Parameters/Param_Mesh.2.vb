@@ -33,10 +33,12 @@ Namespace Grasshopper.Kernel.Parameters
 
     Protected Overrides Function PreferredCast(data As Object) As GH_Mesh
       If data Is Nothing Then Return Nothing
-      ' Curves and surfaces are refused with Nothing. Other non-null data gives a new empty
-      ' GH_Mesh.
+      ' Curves and surfaces are refused with Nothing. Other non-null data is cast into a new
+      ' GH_Mesh, or gives Nothing when the cast fails.
       If TypeOf data Is GH_Curve OrElse TypeOf data Is GH_Surface Then Return Nothing
-      Return New GH_Mesh()
+      Dim cast As New GH_Mesh()
+      If cast.CastFrom(data) Then Return cast
+      Return Nothing
     End Function
     ''' <summary>
     ''' Captures input from the user for the current parameter
