@@ -28,8 +28,10 @@ Namespace Grasshopper.Kernel.Parameters
 
     Protected Overrides Function PreferredCast(data As Object) As GH_MeshFace
       If data Is Nothing Then Return Nothing
-      ' Gives Nothing only for null input; any other object gives a new GH_MeshFace.
-      Return New GH_MeshFace()
+      ' Gives Nothing for null input or for data that cannot be cast to a GH_MeshFace.
+      Dim face As New GH_MeshFace()
+      If face.CastFrom(data) Then Return face
+      Return Nothing
     End Function
 
     Public Overrides ReadOnly Property Exposure As GH_Exposure
@@ -45,8 +47,11 @@ Namespace Grasshopper.Kernel.Parameters
     End Function
 
     Protected Overrides Function Prompt_Singular(ByRef value As GH_MeshFace) As GH_GetterResult
-      ' Passes Nothing as the list, so one face is requested through the same path as many.
-      Return Prompt_Plural(Nothing)
+      ' Passes a new list, so one face is requested through the same path as many.
+      Dim values As New List(Of GH_MeshFace)
+      Dim rc As GH_GetterResult = Prompt_Plural(values)
+      If rc = GH_GetterResult.success AndAlso values IsNot Nothing AndAlso values.Count > 0 Then value = values(0)
+      Return rc
     End Function
 
     Protected Overrides Function Menu_CustomSingleValueItem() As ToolStripMenuItem
