@@ -43,6 +43,7 @@ Public Class Param_MeshParameters
     Call GH_WindowsFormUtil.CenterFormOnCursor(dialog, True)
 
     Dim rc As DialogResult = dialog.ShowDialog(Grasshopper.Instances.DocumentEditor)
+    dialog.Dispose()
 
     If rc = DialogResult.OK Then
       ' The value is replaced only when the user confirms with OK.
