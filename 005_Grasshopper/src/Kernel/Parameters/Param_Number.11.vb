@@ -105,7 +105,7 @@ Namespace Grasshopper.Kernel.Parameters
                 Else
                     Me.Description = Me.Description.Replace("degrees", "radians")
                     Me.Description = Me.Description.Replace("Degrees", "Radians")
-                    Me.Description = Me.Description.Replace("弧度", "度")
+                    Me.Description = Me.Description.Replace("度", "弧度")
                 End If
             End Set
         End Property
