@@ -114,7 +114,7 @@ Public Class Param_Number
           If (oValue.IsNumeric) Then
             oBranch(iCurrent) = New EH_Number(oValue.VariantToDouble())
           Else
-            Me.AddRuntimeMessage(EH_RuntimeMessageLevel.Warning, String.Format("Expression did not return a numeric value for {0}", m_VolatileData(iCurrent)))
+            Me.AddRuntimeMessage(EH_RuntimeMessageLevel.Warning, String.Format("Expression did not return a numeric value for {0}", oBranch(iCurrent)))
             ' A non-numeric result becomes NaN instead of being dropped, keeping lists matched
             ' downstream.
             oBranch(iCurrent) = New EH_Number(Double.NaN)
