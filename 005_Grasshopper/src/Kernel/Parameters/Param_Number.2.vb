@@ -335,7 +335,7 @@ Namespace Grasshopper.Kernel.Parameters
                         End If
                     End If
                 Else
-                    label = New KeyValuePair(Of String, (String, Double))($"{Value}", ($"{Value}", Value))
+                    label = New KeyValuePair(Of String, (String, Double))($"{Value}", (label.Value.Item1, Value))
                 End If
 
                 If String.IsNullOrEmpty(Name) Then
