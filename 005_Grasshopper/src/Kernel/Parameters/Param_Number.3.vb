@@ -59,7 +59,9 @@ Namespace Grasshopper.Kernel.Parameters
       If (data Is Nothing) Then
         Return Nothing
       End If
-      Return New GH_Number
+      Dim num As New GH_Number
+      If num.CastFrom(data) Then Return num
+      Return Nothing
     End Function
     ''' <summary>
     ''' Captures input from the user for the current parameter.
