@@ -43,7 +43,7 @@ Namespace Grasshopper.Kernel.Parameters
             pair = New KeyValuePair(Of String, (String, Double))(String.Format("{0}/{1} * Pi ㎭", fraction.Item1, fraction.Item2), (String.Format("{0} / {1} * Pi", fraction.Item1, fraction.Item2), Me.Value * Math.PI))
           End If
         Else
-          pair = New KeyValuePair(Of String, (String, Double))(String.Format("{0}", Me.Value), (String.Format("{0}", Me.Value), Me.Value))
+          pair = New KeyValuePair(Of String, (String, Double))(String.Format("{0}", Me.Value), (Me.Value.ToString("R", System.Globalization.CultureInfo.InvariantCulture), Me.Value))
         End If
 
         If String.IsNullOrEmpty(Me.Name) Then
@@ -478,7 +478,7 @@ Namespace Grasshopper.Kernel.Parameters
 
         ' Named values replace the quarter-turn snaps.
         If HasNamedValues Then
-          slider.Slider.SetSnapRanges(m_namedValues.Select(Function(x) New SliderSnapRange(CDec(If(Me.UseDegrees, x.Value * 180.0, x.Value * Math.PI)))))
+          slider.Slider.SetSnapRanges(m_namedValues.Select(Function(x) New SliderSnapRange(CDec(x.Value * 180.0))))
         End If
       Else
         slider.SetSliderValue(CDec(0.5))
