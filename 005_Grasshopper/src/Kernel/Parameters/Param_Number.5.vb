@@ -372,7 +372,7 @@ Namespace Grasshopper.Kernel.Parameters
                     ($"{ratio.Item1} / {ratio.Item2} * Pi", Value * Math.PI))
           End If
         Else
-          rc = New KeyValuePair(Of String, (String, Double))($"{Value}", ($"{Value}", Value))
+          rc = New KeyValuePair(Of String, (String, Double))($"{Value}", (Value.ToString("R", CultureInfo.InvariantCulture), Value))
         End If
 
         ' Unnamed entries show only the value text. Named entries show it in brackets after the
