@@ -658,7 +658,10 @@ Namespace Grasshopper.Kernel.Parameters
     End Property
 
     Private Sub SourceWireConnected(source As IGH_Param) Implements IGH_AutocompleteAwareParam.SourceWireConnected
-      If (TypeOf source Is GH_ValueList) Then Me.PopulateValueList(source)
+      If (Me.HasNamedValues AndAlso TypeOf source Is GH_ValueList) Then
+        DirectCast(source, GH_ValueList).ListItems.Clear()
+        Me.PopulateValueList(source)
+      End If
       If (TypeOf source Is GH_NumberSlider) Then Me.PopulateNumberSlider(source)
     End Sub
     Private Sub PopulateValueList(list As GH_ValueList)
@@ -724,7 +727,7 @@ Namespace Grasshopper.Kernel.Parameters
 
       If (VolatileDataCount = 1) Then
         Dim goo As GH_Number = Me.VolatileData.AllData(True).OfType(Of GH_Number).FirstOrDefault()
-        If (goo IsNot Nothing) Then slider.SetSliderValue(goo.Value)
+        If (goo IsNot Nothing) Then slider.SetSliderValue(If(Me.AngleParameter AndAlso Not Me.UseDegrees, RhinoMath.ToDegrees(goo.Value), goo.Value))
       End If
     End Sub
 
@@ -851,7 +854,7 @@ Namespace Grasshopper.Kernel.Parameters
           End If
 
         Else
-          kvp = New KeyValuePair(Of String, (String, Double))(String.Format("{0}", Me.Value), (String.Format("{0}", Me.Value), Me.Value))
+          kvp = New KeyValuePair(Of String, (String, Double))(String.Format("{0}", Me.Value), (Me.Value.ToString("R", CultureInfo.InvariantCulture), Me.Value))
 
         End If
 
