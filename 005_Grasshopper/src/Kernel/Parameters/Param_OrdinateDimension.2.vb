@@ -48,8 +48,10 @@ Namespace Grasshopper.Kernel.Parameters
       ' Escape, an empty pick or any other result is reported as cancel.
       If go.Get() <> Input.GetResult.Object Then Return GH_GetterResult.cancel
 
-      ' Any other annotation kind is wrapped as Nothing and still reported as success.
-      value = New GH_OrdinateDimension(TryCast(go.[Object](0).Geometry(), OrdinateDimension))
+      ' Any other annotation kind is reported as cancel.
+      Dim ordDim As OrdinateDimension = TryCast(go.[Object](0).Geometry(), OrdinateDimension)
+      If ordDim Is Nothing Then Return GH_GetterResult.cancel
+      value = New GH_OrdinateDimension(ordDim)
 
       Return GH_GetterResult.success
     End Function
@@ -66,9 +68,10 @@ Namespace Grasshopper.Kernel.Parameters
       ' At least one object and no upper limit, since a maximum of 0 means unbounded.
       If go.GetMultiple(1, 0) <> Input.GetResult.Object Then Return GH_GetterResult.cancel
 
-      ' Every pick yields a wrapper, including picks that are not ordinate dimensions and cast to
-      ' Nothing.
-      values.AddRange(go.Objects().Select(Function(objRef) New GH_OrdinateDimension(TryCast(objRef.Geometry(), OrdinateDimension))))
+      ' Picks that are not ordinate dimensions cast to Nothing and are skipped.
+      Dim picks As List(Of OrdinateDimension) = go.Objects().Select(Function(objRef) TryCast(objRef.Geometry(), OrdinateDimension)).Where(Function(d) d IsNot Nothing).ToList()
+      If picks.Count = 0 Then Return GH_GetterResult.cancel
+      values.AddRange(picks.Select(Function(d) New GH_OrdinateDimension(d)))
 
       Return GH_GetterResult.success
     End Function
