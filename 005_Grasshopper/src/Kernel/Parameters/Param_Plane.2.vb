@@ -44,19 +44,23 @@ Namespace Grasshopper.Kernel.Parameters
       If TypeOf data Is GH_Plane Then Return Nothing
 
       Dim xf As GH_Transform = Nothing
-      ' Only the origin and the Z axis are transformed. A vector ignores translation, so moving by
-      ' (1,2,3) gives a plane at (1,2,3) with normal Z. Any turn about the normal is lost, because
-      ' Plane(p, v) picks its own X axis.
+      ' The origin and the X, Y and Z axes are transformed. A vector ignores translation, so moving by
+      ' (1,2,3) gives a plane at (1,2,3) with normal Z. A turn about the normal is kept through the
+      ' transformed X and Y axes.
       If GH_Convert.ToGoo(Of GH_Transform)(data, xf, GH_Conversion.Both) Then
         Dim p As Point3d = Point3d.Origin
         Dim v As Vector3d = Vector3d.ZAxis
+        Dim x As Vector3d = Vector3d.XAxis
+        Dim y As Vector3d = Vector3d.YAxis
         p.Transform(xf.Value)
         v.Transform(xf.Value)
-        Return New GH_Plane(New Plane(p, v))
+        x.Transform(xf.Value)
+        y.Transform(xf.Value)
+        Return New GH_Plane(New Plane(p, x, y))
       End If
 
-      ' Other non-null data that is not a transform gives a new GH_Plane.
-      Return New GH_Plane()
+      ' Other non-null data that is not a transform is left to the normal conversion.
+      Return Nothing
     End Function
 
     Public Overrides Sub RegisterRemoteIDs(id_list As GH_GuidTable)
