@@ -114,7 +114,7 @@ Namespace Grasshopper.Kernel.Parameters
             If (Me.Attributes.GetTopLevel.Selected = True) Then
                 col = args.WireColour_Selected
             Else
-                col = Color.Gray
+                col = args.WireColour
             End If
             For Each br As List(Of GH_Plane) In m_data.Branches
                 For Each item As GH_Plane In br
