@@ -157,13 +157,15 @@ Namespace Grasshopper.Kernel.Parameters
       Select Case gp3.GetPoint()
 
         Case IRhinoGet.result.point
-          ' Plane is Nothing when the last mouse move was too close to the origin.
-          If gp3.Plane Is Nothing Then
+          ' The plane is built from the accepted point, whether it was clicked or typed.
+          Dim pt_yaxis As On3dPoint = gp3.Point()
+          Dim vec_yaxis As On3dVector = pt_yaxis - pt_origin
+          ' A zero-length y-axis ends the prompt with nothing.
+          If (vec_yaxis.IsTiny() Or vec_yaxis.IsZero()) Then
             Return IRhinoCommand.result.nothing
           End If
-          ' The plane comes from the last OnMouseMove, not from gp3.Point(), so it is exactly what
-          ' was previewed.
-          iPlane = New GH_Plane(gp3.Plane)
+          vec_yaxis.Unitize()
+          iPlane = New GH_Plane(New OnPlane(pt_origin, vec_xaxis, vec_yaxis))
           Return IRhinoCommand.result.success
 
         Case IRhinoGet.result.nothing
