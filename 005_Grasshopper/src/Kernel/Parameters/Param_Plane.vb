@@ -47,6 +47,8 @@ Namespace Grasshopper.Kernel.Parameters
 #Region "Attributes"
 
     Public Overrides Sub CreateAttributes()
+      Dim previous = TryCast(m_attributes, Param_PlaneAttributes)
+      If previous IsNot Nothing Then previous.ListenToGumballSetting(False)
       m_attributes = New Param_PlaneAttributes(Me)
     End Sub
 
@@ -300,7 +302,15 @@ Namespace Grasshopper.Kernel.Parameters
     Public Overrides Sub RemovedFromDocument(ByVal document As GH_Document)
       ' Disables the conduits and the mouse handler before the param leaves the document.
       ShowGumballs(False)
+      Dim attr = TryCast(m_attributes, Param_PlaneAttributes)
+      If attr IsNot Nothing Then attr.ListenToGumballSetting(False)
       MyBase.RemovedFromDocument(document)
+    End Sub
+
+    Public Overrides Sub AddedToDocument(ByVal document As GH_Document)
+      MyBase.AddedToDocument(document)
+      Dim attr = TryCast(m_attributes, Param_PlaneAttributes)
+      If attr IsNot Nothing Then attr.ListenToGumballSetting(True)
     End Sub
 
     Public Overrides Sub DocumentContextChanged(ByVal document As GH_Document, ByVal context As GH_DocumentContext)
@@ -370,6 +380,14 @@ Namespace Grasshopper.Kernel.Parameters
     Public Sub New(param As Param_Plane)
       MyBase.New(param)
       AddHandler CentralSettings.PreviewGumballsChanged, AddressOf PreviewGumballsChanged_Handler
+    End Sub
+
+    ''' <summary>
+    ''' Starts or stops following the global gumball setting. Never subscribes twice.
+    ''' </summary>
+    Friend Sub ListenToGumballSetting(listen As Boolean)
+      RemoveHandler CentralSettings.PreviewGumballsChanged, AddressOf PreviewGumballsChanged_Handler
+      If listen Then AddHandler CentralSettings.PreviewGumballsChanged, AddressOf PreviewGumballsChanged_Handler
     End Sub
 
     Public Overrides Property Selected As Boolean
