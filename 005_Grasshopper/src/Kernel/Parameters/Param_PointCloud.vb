@@ -40,13 +40,13 @@ Namespace Grasshopper.Kernel.Parameters
     Protected Overrides Sub PrepareForPrompt()
       MyBase.PrepareForPrompt()
       If Attributes.Selected Then
-        TryCast(Attributes, Param_PointAttributes)?.HideAllGumballs()
+        TryCast(Attributes, Param_PointCloudAttributes)?.HideAllGumballs()
       End If
     End Sub
 
     Protected Overrides Sub RecoverFromPrompt()
       If Attributes.Selected Then
-        TryCast(Attributes, Param_PointAttributes)?.ShowAllGumballs()
+        TryCast(Attributes, Param_PointCloudAttributes)?.ShowAllGumballs()
       End If
 
       MyBase.RecoverFromPrompt()
@@ -82,7 +82,7 @@ Namespace Grasshopper.Kernel.Parameters
     ''' redraw. With no active Rhino document the null-conditionals skip the redraw.
     ''' </summary>
     Private Sub HideGumballs()
-      Dim att As Param_PointAttributes = TryCast(m_attributes, Param_PointAttributes)
+      Dim att As Param_PointCloudAttributes = TryCast(m_attributes, Param_PointCloudAttributes)
       If att IsNot Nothing AndAlso att.GumballCount <> 0 Then
         att.HideAllGumballs()
         Instances.ActiveRhinoDoc?.Views?.Redraw()
@@ -151,7 +151,7 @@ Namespace Grasshopper.Kernel.Parameters
       Dim rc As Boolean = MyBase.Read(reader)
       HideGumballs()
       If m_attributes IsNot Nothing Then
-        Dim patt As Param_PointAttributes = TryCast(m_attributes, Param_PointAttributes)
+        Dim patt As Param_PointCloudAttributes = TryCast(m_attributes, Param_PointCloudAttributes)
         If patt IsNot Nothing AndAlso patt.Selected AndAlso CentralSettings.PreviewGumballs Then
           patt.ShowAllGumballs()
         End If
