@@ -13,7 +13,6 @@ Namespace Grasshopper.Kernel.Parameters
 
     Sub New(param As Param_PointCloud)
       MyBase.New(param)
-      AddHandler CentralSettings.PreviewGumballsChanged, AddressOf PreviewGumballsChanged_Handler
     End Sub
 
     Public Overrides Property Selected As Boolean
@@ -26,9 +25,11 @@ Namespace Grasshopper.Kernel.Parameters
           MyBase.Selected = value
 
           If value Then
+            AddHandler CentralSettings.PreviewGumballsChanged, AddressOf PreviewGumballsChanged_Handler
             ShowAllGumballs()
             Instances.ActiveRhinoDoc.Views.Redraw()
           Else
+            RemoveHandler CentralSettings.PreviewGumballsChanged, AddressOf PreviewGumballsChanged_Handler
             HideAllGumballs()
             Instances.ActiveRhinoDoc.Views.Redraw()
           End If
