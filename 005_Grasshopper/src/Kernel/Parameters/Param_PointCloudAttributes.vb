@@ -21,7 +21,6 @@ Namespace Grasshopper.Kernel.Parameters
 
     Sub New(param As Param_PointCloud)
       MyBase.New(param)
-      AddHandler CentralSettings.PreviewGumballsChanged, AddressOf PreviewGumballsChanged
     End Sub
 
     Public Overrides Property Selected As Boolean
@@ -33,8 +32,10 @@ Namespace Grasshopper.Kernel.Parameters
         If MyBase.Selected <> value Then
           MyBase.Selected = value
           If value Then
+            AddHandler CentralSettings.PreviewGumballsChanged, AddressOf PreviewGumballsChanged
             ShowAllGumballs()
           Else
+            RemoveHandler CentralSettings.PreviewGumballsChanged, AddressOf PreviewGumballsChanged
             HideAllGumballs()
           End If
         End If
@@ -237,8 +238,8 @@ Namespace Grasshopper.Kernel.Parameters
         If Not conduit.UpdateGumball(p, ray) Then Return
         Dim pt = PointCloudItem()
         pt.Location = conduit.Gumball.Frame.Plane.Origin
-        ' The normal is written back only when the point already had a valid one.
-        If pt.Normal.IsValid Then
+        ' The normal is written back only when the point already had a valid, non-zero one.
+        If pt.Normal.IsValid AndAlso Not pt.Normal.IsZero Then
           pt.Normal = conduit.Gumball.Frame.Plane.Normal
         End If
         m_attributes.Owner.ExpireSolution(True)
