@@ -46,8 +46,10 @@ Namespace Grasshopper.Kernel.Parameters
       ' Escape, an empty pick or any other result is reported as cancel.
       If go.Get() <> Input.GetResult.Object Then Return GH_GetterResult.cancel
 
-      ' Any other annotation kind is wrapped as Nothing and still reported as success.
-      value = New GH_RadialDimension(TryCast(go.[Object](0).Geometry(), RadialDimension))
+      ' Any other annotation kind is reported as cancel.
+      Dim radial As RadialDimension = TryCast(go.[Object](0).Geometry(), RadialDimension)
+      If radial Is Nothing Then Return GH_GetterResult.cancel
+      value = New GH_RadialDimension(radial)
 
       Return GH_GetterResult.success
     End Function
@@ -64,9 +66,10 @@ Namespace Grasshopper.Kernel.Parameters
       ' At least one object and no upper limit, since a maximum of 0 means unbounded.
       If go.GetMultiple(1, 0) <> Input.GetResult.Object Then Return GH_GetterResult.cancel
 
-      ' Every pick yields a wrapper, including picks that are not radial dimensions and cast to
-      ' Nothing.
-      values.AddRange(go.Objects().Select(Function(objRef) New GH_RadialDimension(TryCast(objRef.Geometry(), RadialDimension))))
+      ' Picks that are not radial dimensions cast to Nothing and are skipped.
+      Dim radials = go.Objects().Select(Function(objRef) TryCast(objRef.Geometry(), RadialDimension)).Where(Function(r) r IsNot Nothing).ToList()
+      If radials.Count = 0 Then Return GH_GetterResult.cancel
+      values.AddRange(radials.Select(Function(r) New GH_RadialDimension(r)))
 
       Return GH_GetterResult.success
     End Function
