@@ -81,9 +81,11 @@ Namespace Grasshopper.Kernel.Parameters
     ''' Appends the editor to the stack.
     ''' </summary>
     Protected Overrides Function Menu_CustomSingleValueItem() As ToolStripMenuItem
-      ' Requires at least one persistent value, because FirstItem.Value is read without a null
-      ' check. There is no text-changed handler; only key presses are passed on.
-      Dim item As ToolStripMenuItem = GH_DocumentObject.Menu_AppendTextItem(Instances.DocumentEditor, Persistent_Data.FirstItem.Value, Nothing, AddressOf Menu_SingleStringValueKeyDown, True, 25, True)
+      ' When no persistent value is stored, the editor starts out empty.
+      ' There is no text-changed handler; only key presses are passed on.
+      Dim first As GH_String = Persistent_Data.FirstItem
+      Dim text As String = If(first Is Nothing, String.Empty, first.Value)
+      Dim item As ToolStripMenuItem = GH_DocumentObject.Menu_AppendTextItem(Instances.DocumentEditor, text, Nothing, AddressOf Menu_SingleStringValueKeyDown, True, 25, True)
       Return item
     End Function
     Protected Sub Menu_SingleStringValueKeyDown(ByVal sender As GH_MenuTextBox, ByVal e As System.Windows.Forms.KeyEventArgs)
