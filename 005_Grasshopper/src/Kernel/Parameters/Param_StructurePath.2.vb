@@ -88,7 +88,8 @@ Namespace Grasshopper.Kernel.Parameters
       ' The editor is focused before the text item is appended to the menu.
       Grasshopper.Instances.DocumentEditor.Focus()
       ' Append a textbox element to the menu.
-      Dim item As ToolStripMenuItem = GH_DocumentObject.Menu_AppendTextItem(Grasshopper.Instances.DocumentEditor, text, AddressOf Menu_SinglePathValueTextChanged, AddressOf Menu_SinglePathValueKeyDown, True, 50, True)
+      Dim item As New ToolStripMenuItem(String.Format("Set {0}", TypeName))
+      GH_DocumentObject.Menu_AppendTextItem(item.DropDown, text, AddressOf Menu_SinglePathValueKeyDown, AddressOf Menu_SinglePathValueTextChanged, True, 50, True)
       Return item
     End Function
 
