@@ -43,8 +43,9 @@ Namespace Grasshopper.Kernel.Parameters
     End Function
 
     Public Overrides Sub RemoveEffects()
-      ' Only acts while reparameterizing. It clears the flag and refreshes. Unlike
+      ' Clears the base effects. While reparameterizing it also clears the flag and refreshes. Unlike
       ' Param_Predicate, data already collected is not reverted here.
+      MyBase.RemoveEffects()
       If Reparameterize Then
         Reparameterize = False
         ExpirePreview(True)
@@ -189,8 +190,9 @@ Namespace Grasshopper.Kernel.Parameters
       'Read the preview stuff
       MyBase.Read(reader)
 
-      ' Read without an ItemExists check, unlike the receiver's reader.
-      Reparameterize = reader.GetBoolean("Reparameterize")
+      ' A missing entry defaults to off.
+      Reparameterize = False
+      If reader.ItemExists("Reparameterize") Then Reparameterize = reader.GetBoolean("Reparameterize")
       Return True
     End Function
 
@@ -217,6 +219,8 @@ Namespace Grasshopper.Kernel.Parameters
           If Item Is Nothing Then Continue For
 
           If Item.IsValid Then
+            Item = DirectCast(Item.Duplicate(), GH_Surface)
+            branch(i) = Item
             ' The reference id is cleared before the geometry is changed, so the item no longer
             ' points at its document object.
             Item.ReferenceID = Guid.Empty
