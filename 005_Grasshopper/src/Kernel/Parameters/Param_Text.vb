@@ -29,7 +29,7 @@ Namespace Grasshopper.Kernel.Parameters
     End Function
 
     Protected Overrides Function PreferredCast(ByVal data As Object) As Types.GH_TextDot
-      If TypeOf data Is Types.GH_TextDot Then
+      If TypeOf data Is TextDot Then
         Return New Types.GH_TextDot(CType(data, TextDot))
       End If
       Return Nothing
@@ -183,7 +183,7 @@ Namespace Grasshopper.Kernel.Parameters
     End Function
 
     Protected Overrides Function PreferredCast(ByVal data As Object) As Types.GH_TextEntity
-      If TypeOf data Is Types.GH_TextEntity Then
+      If TypeOf data Is TextEntity Then
         Return New Types.GH_TextEntity(CType(data, TextEntity))
       End If
       Return Nothing
