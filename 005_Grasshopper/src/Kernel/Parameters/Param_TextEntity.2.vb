@@ -46,8 +46,10 @@ Namespace Grasshopper.Kernel.Parameters
       ' Escape, an empty pick or any other result is reported as cancel.
       If go.Get() <> Input.GetResult.Object Then Return GH_GetterResult.cancel
 
-      ' A non-text annotation is wrapped as Nothing and still reported as success.
-      value = New GH_TextEntity(TryCast(go.[Object](0).Geometry(), TextEntity))
+      ' A non-text annotation is reported as cancel.
+      Dim te As TextEntity = TryCast(go.[Object](0).Geometry(), TextEntity)
+      If te Is Nothing Then Return GH_GetterResult.cancel
+      value = New GH_TextEntity(te)
 
       Return GH_GetterResult.success
     End Function
