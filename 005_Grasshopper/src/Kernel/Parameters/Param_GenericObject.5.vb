@@ -93,7 +93,7 @@ Namespace Grasshopper.Kernel.Parameters
     ''' <summary>
     ''' Works in place and never adds or removes items or paths. Items that are not GH_ObjectWrapper
     ''' are left alone. A wrapper with a null value becomes a null item, and one holding goo is
-    ''' replaced by that goo. Otherwise the wrapper itself goes to GH_Convert.ToGoo, and it stays as
+    ''' replaced by that goo. Otherwise the wrapped value goes to GH_Convert.ToGoo, and the wrapper stays as
     ''' it is when that returns Nothing.
     ''' </summary>
     Public Shared Sub GenericDataCleanup(ByVal data As GH_Structure(Of IGH_Goo))
@@ -114,7 +114,7 @@ Namespace Grasshopper.Kernel.Parameters
           ElseIf TypeOf wrapper.Value Is IGH_Goo Then
             data.Branches(i)(j) = DirectCast(wrapper.Value, IGH_Goo)
           Else
-            Dim cast As IGH_Goo = GH_Convert.ToGoo(data.Branches(i)(j))
+            Dim cast As IGH_Goo = GH_Convert.ToGoo(wrapper.Value)
             If cast IsNot Nothing Then
               data.Branches(i)(j) = cast
             End If
