@@ -68,6 +68,7 @@ Namespace Grasshopper.Kernel.Sorting
             delta_x = p0.X - p1.X
             delta_y = p0.Y - p1.Y
             delta = delta_x * delta_x + delta_y * delta_y
+            If (delta = 0.0F) Then Continue For
 
             length = Convert.ToSingle(Math.Sqrt(CDbl(delta)))
 
