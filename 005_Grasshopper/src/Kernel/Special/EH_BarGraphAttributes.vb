@@ -394,6 +394,7 @@ Namespace Grasshopper.Kernel.Special
       iCanvas.Graphics.FillPath(brush, path)
       iCanvas.Graphics.DrawPath(Drawing.Pens.Black, path)
       brush.Dispose()
+      path.Dispose()
       Dim sf As New Drawing.StringFormat
       sf.Alignment = Drawing.StringAlignment.Center
       sf.LineAlignment = Drawing.StringAlignment.Center
