@@ -186,6 +186,7 @@ Namespace Grasshopper.Kernel.Special
             Next
             textbrush.Dispose()
           End If
+          centerFormat.Dispose()
       End Select
     End Sub
 
