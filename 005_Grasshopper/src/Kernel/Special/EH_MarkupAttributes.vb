@@ -188,11 +188,13 @@ Namespace Grasshopper.Kernel.Special
             'draw points
             If m_DrawVertices Then
                 iCanvas.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
+                Dim vBrush As New SolidBrush(Color.FromArgb(100, 0, 0, 0))
                 For Each Pline As OnPolyline In m_Owner.Marks
                     For i As Integer = 0 To 0 + (Pline.Count - 1)
-                        iCanvas.Graphics.FillEllipse(New SolidBrush(Color.FromArgb(100, 0, 0, 0)), New Rectangle(CInt(Pline.Item(i).x), CInt(Pline.Item(i).y), 10, 10))
+                        iCanvas.Graphics.FillEllipse(vBrush, New Rectangle(CInt(Pline.Item(i).x), CInt(Pline.Item(i).y), 10, 10))
                     Next
                 Next
+                vBrush.Dispose()
                 iCanvas.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
                 Return
             End If
