@@ -164,16 +164,18 @@ Namespace Grasshopper.Kernel.Special
       End If
 
       Try
-        Dim _fs As New IO.FileStream(m_stream_path, FileMode.Create)
-        Dim _sw As New IO.StreamWriter(_fs)
-        For Each _branch As List(Of EH_String) In m_VolatileData.Branches
-          For Each _data As EH_String In _branch
-            If _data Is Nothing Then Continue For
-            _sw.WriteLine(_data.Value)
-          Next
-        Next
-        _sw.Close()
-        _sw.Dispose()
+        Using _fs As New IO.FileStream(m_stream_path, FileMode.Create)
+          Using _sw As New IO.StreamWriter(_fs)
+            For Each _branch As List(Of EH_String) In m_VolatileData.Branches
+              For Each _data As EH_String In _branch
+                If _data Is Nothing Then Continue For
+                _sw.WriteLine(_data.Value)
+              Next
+            Next
+            _sw.Close()
+            _sw.Dispose()
+          End Using
+        End Using
         Return True
       Catch ex As Exception
         AddRuntimeMessage(EH_RuntimeMessageLevel.Error, "Cannot stream contents: " & ex.Message)
@@ -235,16 +237,17 @@ Namespace Grasshopper.Kernel.Special
     End Sub
 
     Private Sub ShowEditDialog()
-      Dim dialog As New EH_NotesEditor
-      dialog.txtNotes.Text = m_usertext
-      dialog.chkMultiline.Checked = MultilineData
-      EH_WindowsFormUtil.CenterFormOnCursor(dialog, True)
+      Using dialog As New EH_NotesEditor
+        dialog.txtNotes.Text = m_usertext
+        dialog.chkMultiline.Checked = MultilineData
+        EH_WindowsFormUtil.CenterFormOnCursor(dialog, True)
 
-      Dim rc As Windows.Forms.DialogResult = dialog.ShowDialog
-      If rc <> Windows.Forms.DialogResult.OK Then Return
+        Dim rc As Windows.Forms.DialogResult = dialog.ShowDialog
+        If rc <> Windows.Forms.DialogResult.OK Then Return
 
-      m_multiline_data = dialog.chkMultiline.Checked
-      Call SetUserText(dialog.txtNotes.Text)
+        m_multiline_data = dialog.chkMultiline.Checked
+        Call SetUserText(dialog.txtNotes.Text)
+      End Using
 
     End Sub
     Private Sub Menu_EditNotesClick(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -643,8 +646,8 @@ Namespace Grasshopper.Kernel.Special
       reader.TryGetBoolean("MultilineData", m_multiline_data)
       reader.TryGetString("UserText", m_usertext)
       reader.TryGetDouble("ScrollRatio", m_scrollratio)
-      Me.StreamContents = reader.GetBoolean("StreamContents")
-      Me.StreamDestination = reader.GetString("StreamDestination")
+      m_stream_contents = reader.GetBoolean("StreamContents")
+      m_stream_path = reader.GetString("StreamDestination")
 
 
       m_font = Nothing
