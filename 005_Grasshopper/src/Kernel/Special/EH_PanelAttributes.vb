@@ -312,6 +312,7 @@ Namespace Grasshopper.Kernel.Special
 					Dim divider_pen As Pen = New Pen(Color.FromArgb(150, CurrentForeColour))
 					divider_pen.DashPattern = New Single() {3, 3}
 					iCanvas.Graphics.DrawLine(divider_pen, reg_numbers.Right, reg_numbers.Y, reg_numbers.Right, reg_numbers.Bottom)
+					divider_pen.Dispose()
 
 				End If
 
@@ -327,6 +328,7 @@ Namespace Grasshopper.Kernel.Special
 					_format.Trimming = StringTrimming.EllipsisCharacter
 					_format.FormatFlags = StringFormatFlags.NoWrap
 					iCanvas.Graphics.DrawString(m_Owner.NickName, s_title_font, Brushes.White, reg_title, _format)
+					_format.Dispose()
 					EH_GraphicsUtil.Horizontal_Shadow(iCanvas.Graphics, reg_title.Left, reg_title.Right, reg_title.Bottom, 15, True, 100)
 					iCanvas.Graphics.DrawLine(Pens.Black, m_boundingbox.Left, CType(reg_title.Bottom, Integer), m_boundingbox.Right, CType(reg_title.Bottom, Integer))
 
@@ -358,7 +360,8 @@ Namespace Grasshopper.Kernel.Special
 			_rend.m_index_format.Alignment = StringAlignment.Far
 			_rend.m_path_format = _rend.m_index_format
 			_rend.m_item_format = New StringFormat(StringFormatFlags.FitBlackBox)
-			_rend.m_index_format.Trimming = StringTrimming.EllipsisCharacter
+			_rend.m_item_format.Trimming = StringTrimming.EllipsisCharacter
+			_rend.m_path_back_brush.Dispose()
 			_rend.m_path_back_brush = New SolidBrush(Color.FromArgb(50, _alt_col))
 			_rend.m_draw_indices = reg_numbers.Width > 0
 
@@ -382,6 +385,15 @@ Namespace Grasshopper.Kernel.Special
 			m_stack.RenderItems(reg_entries, m_Owner.ScrollRatio, AddressOf _rend.RenderItem)
 
 			iCanvas.Graphics.ResetClip()
+
+			_rend.m_index_brush.Dispose()
+			_rend.m_item_brush.Dispose()
+			_rend.m_item_back_brush.Dispose()
+			_rend.m_path_brush.Dispose()
+			_rend.m_path_back_brush.Dispose()
+			_rend.m_index_font.Dispose()
+			_rend.m_index_format.Dispose()
+			_rend.m_item_format.Dispose()
 
 		End Sub
 
@@ -542,8 +554,8 @@ Namespace Grasshopper.Kernel.Special
 			' colours, not whatever this instance had before.
 			CustomColour = Color.FromArgb(255, 250, 90)
 
+			If reader.ItemExists("CustomBackColour") Then CustomColour = reader.GetDrawingColor("CustomBackColour")
 			If reader.ItemExists("CustomForeColour") Then m_forecolour = reader.GetDrawingColor("CustomForeColour")
-			If reader.ItemExists("CustomBackColour") Then m_backcolour = reader.GetDrawingColor("CustomBackColour")
 
 			Return MyBase.Read(reader)
 		End Function
