@@ -181,9 +181,11 @@ Namespace Grasshopper.Kernel.Special
       If DisplayGraph Then
         Dim _paths As List(Of EH_Path) = pTree_Control.AllPaths
 
-        ' These early returns also skip the ExpireLayout call below.
-        If _paths Is Nothing Then Return
-        If _paths.Count = 0 Then Return
+        ' With no paths the layout is still expired before returning.
+        If _paths Is Nothing OrElse _paths.Count = 0 Then
+          MyBase.m_Attributes.ExpireLayout()
+          Return
+        End If
 
         m_graphic_tree = New EH_GraphicBranch
         m_graphic_tree.GrowTree(_paths)
