@@ -118,6 +118,7 @@ Namespace Grasshopper.Kernel.Special
         iCanvas.Graphics.DrawString(m_Owner.Text, EH_FontServer.Script, nbrush, m_contentbox, str)
         ' A new brush is made on every render, so it is disposed here.
         nbrush.Dispose()
+        str.Dispose()
       End If
     End Sub
 
@@ -204,6 +205,7 @@ Namespace Grasshopper.Kernel.Special
 
         EH_InstanceServer.RegenCanvas()
       End If
+      dlg.Dispose()
     End Sub
 
     Public Overrides ReadOnly Property InstanceDescription() As String
@@ -224,6 +226,7 @@ Namespace Grasshopper.Kernel.Special
         m_Text = dlg.txtNotes.Text
         sender.Regen()
       End If
+      dlg.Dispose()
 
       Return EH_ObjectResponse.HandledButNoCaptureRequired
     End Function
