@@ -22,6 +22,7 @@ Namespace Grasshopper.Kernel.Special
             If Not Attributes Is Nothing Then ASSERT(New Guid("{3962B4BF-20F3-493f-B5FE-FBC86A932129}"), "Attribues already exist")
 
             UpdateAttributes(New EH_TimerAttributes(Me))
+            Return True
         End Function
 
         Public Overrides ReadOnly Property Icon_24x24() As System.Drawing.Bitmap
