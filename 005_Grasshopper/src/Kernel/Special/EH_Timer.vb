@@ -75,8 +75,12 @@ Namespace Grasshopper.Kernel.Special
             If Not m_target Is Nothing Then
               Dim target As Rectangle = EH_Convert.ToRectangle(m_target.Attributes.BoundingBox)
               target.Inflate(2, 2)
-              sender.Graphics.FillRectangle(New SolidBrush(colorFill), target)
-              sender.Graphics.DrawRectangle(New Pen(colorPen), target)
+              Using fillBrush As New SolidBrush(colorFill)
+                sender.Graphics.FillRectangle(fillBrush, target)
+              End Using
+              Using edgePen As New Pen(colorPen)
+                sender.Graphics.DrawRectangle(edgePen, target)
+              End Using
             End If
 
             EH_TimerAttributes.RenderTimerConnection(sender.Graphics, ptA, ptB, colorPen)
@@ -223,6 +227,7 @@ Namespace Grasshopper.Kernel.Special
         ASSERT_Util.ASSERT(New Guid("{3962B4BF-20F3-493f-B5FE-FBC86A932129}"), "Attribues already exist")
       End If
       UpdateAttributes(New EH_TimerAttributes(Me))
+      Return True
     End Function
 
     Public Overrides ReadOnly Property Icon_24x24() As System.Drawing.Bitmap
@@ -572,7 +577,9 @@ Namespace Grasshopper.Kernel.Special
       ExpireTargets()
       definition.NewSolution(False)
 
-      m_timer.Change(m_interval, m_interval)
+      If m_enabled Then
+        m_timer.Change(m_interval, m_interval)
+      End If
     End Sub
 
     Public Overrides Function Write(ByVal writer As GH_IO.Serialization.GH_IWriter) As Boolean
@@ -596,7 +603,7 @@ Namespace Grasshopper.Kernel.Special
       ' Disable first, so the interval assignments below cannot start the timer. Enabled is
       ' assigned last, so a loaded timer starts with the loaded interval.
       Enabled = False
-      Interval = m_infinite
+      m_timer.Change(m_infinite, m_infinite)
       DrawWires = reader.GetBoolean("TimerWires")
       Interval = reader.GetInt32("TimerInterval")
       Enabled = reader.GetBoolean("TimerEnabled")
