@@ -87,6 +87,9 @@ Namespace Grasshopper.Kernel.Special
 		''' </summary>
 		Protected Overrides Sub ExpireLayout_Internal()
 			r_objectbox = Nothing
+			If (Not (r_arrowshape Is Nothing)) Then r_arrowshape.Dispose()
+			If (Not (r_arrowface1 Is Nothing)) Then r_arrowface1.Dispose()
+			If (Not (r_arrowface2 Is Nothing)) Then r_arrowface2.Dispose()
 			r_arrowshape = Nothing
 			r_arrowface1 = Nothing
 			r_arrowface2 = Nothing
@@ -242,9 +245,11 @@ Namespace Grasshopper.Kernel.Special
 
 					' Order matters: the body is filled first, then the shaded faces on top of it,
 					' and the outline last so it is not covered.
-					iCanvas.Graphics.FillPath(New SolidBrush(timer_colour), r_arrowshape)
-					iCanvas.Graphics.FillPath(New SolidBrush(top_colour), r_arrowface1)
-					iCanvas.Graphics.FillPath(New SolidBrush(bottom_colour), r_arrowface2)
+					Using timer_brush As New SolidBrush(timer_colour), top_brush As New SolidBrush(top_colour), bottom_brush As New SolidBrush(bottom_colour)
+						iCanvas.Graphics.FillPath(timer_brush, r_arrowshape)
+						iCanvas.Graphics.FillPath(top_brush, r_arrowface1)
+						iCanvas.Graphics.FillPath(bottom_brush, r_arrowface2)
+					End Using
 					EH_GraphicsUtil.Vertical_Shadow(iCanvas.Graphics, r_arrowshape.PathPoints(0).X, r_arrowshape.PathPoints(0).Y, r_arrowshape.PathPoints(0).Y + 20F, 20, True, 120)
 
 					Dim T As New Pen(Color.Black, 1)
@@ -343,8 +348,8 @@ Namespace Grasshopper.Kernel.Special
 				If (pt_B.X < jPoint.X) Then gPath.AddLine(jPoint, pt_B)
 				g.DrawPath(aPen, gPath)
 				gPath.Dispose()
-				aPen.Dispose()
 			End If
+			aPen.Dispose()
 		End Sub
 #End Region
 
