@@ -69,6 +69,12 @@ Namespace Grasshopper.Kernel.Special
             m_bars.RemoveAt(m_barCount - 1)
             m_barCount -= 1
           End While
+          If m_maxBar_index >= m_barCount Then
+            m_maxBar_index = 0
+            For i As Int32 = 1 To m_barCount - 1
+              If m_bars(i).Value > m_bars(m_maxBar_index).Value Then m_maxBar_index = i
+            Next i
+          End If
 
 
           ExpirePreview(True)
@@ -82,7 +88,7 @@ Namespace Grasshopper.Kernel.Special
       ' One bar per branch, taking only the first item of each branch. Each branch's first item
       ' must be a GH_Number. Branches beyond the bar count are ignored, and extra bars are zeroed.
       ' For example, 3 branches with 10 bars zero bars 3 to 9.
-      Dim max As Int32 = Math.Min(m_data.DataCount, m_bars.Count)
+      Dim max As Int32 = Math.Min(m_data.PathCount, m_bars.Count)
 
       Dim smax As Double = Double.NegativeInfinity
       Dim smi As Int32 = 0
