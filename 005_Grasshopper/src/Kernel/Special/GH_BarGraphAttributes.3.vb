@@ -270,7 +270,7 @@ Namespace Grasshopper.Kernel.Special
       brush.Dispose()
     End Sub
     Protected Sub RenderAreaOutline(canvas As GH_Canvas, rec As Rectangle)
-      Dim level As Integer = System.Convert.ToInt32((50.0R * CInt(GH_Canvas.ZoomFadeLow)) / 255.0R)
+      Dim level As Integer = CInt(GH_Canvas.ZoomFadeLow)
       If level > 5 Then
         level = Convert.ToInt32(50 * level / 255.0)
         GH_GraphicsUtil.ShadowRectangle(canvas.Graphics, rec, 10, level)
