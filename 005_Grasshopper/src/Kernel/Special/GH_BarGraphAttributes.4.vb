@@ -130,6 +130,7 @@ Namespace Grasshopper.Kernel.Special
             Dim br As SolidBrush = New SolidBrush(Color.FromArgb(100, Color.Black))
             iCanvas.Graphics.DrawString("Bar graph contains no data…", GH_FontServer.Script, br, rec_content, sf)
             br.Dispose()
+            sf.Dispose()
           End If
         End If
 
