@@ -151,6 +151,7 @@ Namespace Grasshopper.Kernel.Special
             Dim brush As New SolidBrush(Color.FromArgb(100, Color.Black))
             iCanvas.Graphics.DrawString("Bar graph contains no data…", GH_FontServer.Script, brush, contentrectangle, format)
             brush.Dispose()
+            format.Dispose()
           End If
         End If
 
