@@ -366,6 +366,7 @@ Public Class GH_BarGraphAttributes
         iCanvas.Graphics.FillPath(brush0, path)
         iCanvas.Graphics.DrawPath(Pens.Black, path)
         brush0.Dispose()
+        path.Dispose()
 
         Dim format As New StringFormat()
         format.Alignment = StringAlignment.Center
