@@ -114,7 +114,7 @@ Namespace Grasshopper.Kernel.Special
         Return MyBase.Read(reader)
       Else
         Dim i32 As Int32 = 0
-        i32 = reader.GetInt32("Value")
+        reader.TryGetInt32("Value", i32)
         Value = CBool(i32)
         Return MyBase.Read(reader)
       End If
@@ -176,7 +176,7 @@ Namespace Grasshopper.Kernel.Special
           End Using
 
           If Vault.Value = False Then
-            Using front As New SolidBrush(Color.LightGray)
+            Using front As New SolidBrush(Color.Firebrick)
               G.FillPath(front, P)
             End Using
           End If
