@@ -280,7 +280,7 @@ Namespace Grasshopper.Kernel.Special
         ' right.
         okArea.Width = 20
         switchArea.X = okArea.Right + 5
-        switchArea.Width = screenArea.Right - okArea.Right
+        switchArea.Width = screenArea.Right - switchArea.X
 
         If m_toggle.Value Then
           G.DrawImage(My.Resources.Res_SignalIcons.OK_16x16, okArea)
