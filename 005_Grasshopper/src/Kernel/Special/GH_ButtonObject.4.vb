@@ -340,6 +340,7 @@ Namespace Grasshopper.Kernel.Special
       RecordUndoEvent("Button Expression")
       Me.ExpressionPressed = sender.Text
       Me.EvaluateExpressions()
+      Me.ExpireSolution(True)
     End Sub
 
     ''' <summary>
