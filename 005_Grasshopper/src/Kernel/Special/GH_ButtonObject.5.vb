@@ -302,6 +302,7 @@ Namespace Grasshopper.Kernel.Special
         RecordUndoEvent("按钮表达式")
         ExpressionPressed = sender.Text
         EvaluateExpressions()
+        ExpireSolution(True)
       End If
     End Sub
 
