@@ -98,6 +98,7 @@ Namespace Grasshopper.Kernel.Special
           g.DrawString(copyright, GH_FontServer.Small, brush, New Rectangle(0, 0, bmp.Width - 3, bmp.Height - 3), GH_TextRenderingConstants.StringFormat(StringAlignment.Far, StringAlignment.Far))
           brush.Dispose()
         End If
+        g.Dispose()
       End If
 
       e.Diagram = diagram.Image
