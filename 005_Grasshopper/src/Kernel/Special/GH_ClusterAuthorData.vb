@@ -73,7 +73,7 @@ Namespace Grasshopper.Kernel.Special
 
     Public ReadOnly Property IsEmpty As Boolean
       Get
-        Return (Name.Length + Company.Length + Contact.Length + Copyright.Length) > 0
+        Return (Name.Length + Company.Length + Contact.Length + Copyright.Length) = 0
       End Get
     End Property
 
