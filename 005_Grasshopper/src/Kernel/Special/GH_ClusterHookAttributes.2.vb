@@ -53,7 +53,13 @@ Namespace Grasshopper.Kernel.Special
       Return m_bounds.Contains(point)
     End Function
     Public Overrides Function IsPickRegion(ByVal box As RectangleF, ByVal method As GH_PickBox) As Boolean
-      Return MyBase.IsPickRegion(Me.NameBounds, method)
+      Select Case method
+        Case GH_PickBox.Window
+          Return box.Contains(Me.NameBounds)
+        Case GH_PickBox.Crossing
+          Return box.IntersectsWith(Me.NameBounds)
+      End Select
+      Return False
     End Function
 
     Public Overrides Function RespondToMouseDoubleClick(sender As GH_Canvas, e As GH_CanvasMouseEvent) As GH_ObjectResponse
@@ -72,13 +78,15 @@ Namespace Grasshopper.Kernel.Special
       If zoom <= GH_Attributes(Of IGH_DocumentObject).ShowIconsMinZoom Then Return
 
       If style IsNot Nothing Then
-        Using gradientBrush As LinearGradientBrush = GH_GraphicsUtil.CapsuleGradient(bounds, style.Fill, style.Edge)
+        ' The outline corners use half the capsule radius.
+        Using outline As GraphicsPath = HookOutline(m_bounds, CAPSULE_RADIUS * 0.5F)
+          Using gradientBrush As LinearGradientBrush = GH_GraphicsUtil.CapsuleGradient(bounds, style.Fill, style.Edge)
 
-          ' The outline corners use half the capsule radius.
-          graphics.FillPath(gradientBrush, HookOutline(m_bounds, CAPSULE_RADIUS * 0.5F))
+            graphics.FillPath(gradientBrush, outline)
+          End Using
+
+          graphics.DrawPath(style.Edge, outline)
         End Using
-
-        graphics.DrawPath(style.Edge, HookOutline(m_bounds, CAPSULE_RADIUS * 0.5F))
       End If
 
     End Sub
@@ -89,12 +97,14 @@ Namespace Grasshopper.Kernel.Special
       If zoom <= GH_Attributes(Of IGH_DocumentObject).ShowIconsMinZoom Then Return
 
       If style IsNot Nothing Then
-        Using gradientBrush As LinearGradientBrush = GH_GraphicsUtil.CapsuleGradient(bounds, style.Fill, style.Edge)
+        Using outline As GraphicsPath = HookOutline(bounds, CAPSULE_RADIUS * 0.5F)
+          Using gradientBrush As LinearGradientBrush = GH_GraphicsUtil.CapsuleGradient(bounds, style.Fill, style.Edge)
 
-          graphics.FillPath(gradientBrush, HookOutline(m_bounds, CAPSULE_RADIUS * 0.5F))
+            graphics.FillPath(gradientBrush, outline)
+          End Using
+
+          graphics.DrawPath(style.Edge, outline)
         End Using
-
-        graphics.DrawPath(style.Edge, HookOutline(m_bounds, CAPSULE_RADIUS * 0.5F))
       End If
 
     End Sub
