@@ -70,35 +70,36 @@ Namespace Grasshopper.Kernel.Special
 
     Public Overrides Function RespondToMouseDoubleClick(sender As GH_Canvas, e As GH_CanvasMouseEvent) As GH_ObjectResponse
       If e.Button = MouseButtons.Left Then
-        Dim prop As New GH_ClusterGateWayProperties
-        GH_WindowsFormUtil.CenterFormOnCursor(prop, True)
-        prop.txtName.Text = Owner.CustomName
-        prop.txtNickName.Text = Owner.CustomNickName
-        prop.txtDescription.Text = Owner.CustomDescription
+        Using prop As New GH_ClusterGateWayProperties
+          GH_WindowsFormUtil.CenterFormOnCursor(prop, True)
+          prop.txtName.Text = Owner.CustomName
+          prop.txtNickName.Text = Owner.CustomNickName
+          prop.txtDescription.Text = Owner.CustomDescription
 
-        Dim rc As DialogResult = prop.ShowDialog(Instances.DocumentEditor)
-        If rc = DialogResult.OK Then
-          ' Pressing OK without changes leaves no undo record and no re-layout.
-          If prop.CustomName.Equals(Owner.CustomName) AndAlso prop.CustomNickName.Equals(Owner.CustomNickName) AndAlso prop.CustomDescription.Equals(Owner.CustomDescription) Then
-            'Same values clicked OK... don't update/expire.
-            Return GH_ObjectResponse.Handled
+          Dim rc As DialogResult = prop.ShowDialog(Instances.DocumentEditor)
+          If rc = DialogResult.OK Then
+            ' Pressing OK without changes leaves no undo record and no re-layout.
+            If prop.CustomName.Equals(Owner.CustomName) AndAlso prop.CustomNickName.Equals(Owner.CustomNickName) AndAlso prop.CustomDescription.Equals(Owner.CustomDescription) Then
+              'Same values clicked OK... don't update/expire.
+              Return GH_ObjectResponse.Handled
+            End If
+
+            If TypeOf Owner Is GH_ClusterInputHook Then
+              Owner.RecordUndoEvent("Input Properties")
+            ElseIf TypeOf Owner Is GH_ClusterOutputHook Then
+              Owner.RecordUndoEvent("Output Properties")
+            Else
+              Owner.RecordUndoEvent("Hook Properties")
+            End If
+
+            Owner.CustomName = prop.CustomName
+            Owner.CustomNickName = prop.CustomNickName
+            Owner.CustomDescription = prop.CustomDescription
+            ' A new nickname changes the width, so layout must be rebuilt before repainting.
+            ExpireLayout()
+            sender.Invalidate()
           End If
-
-          If TypeOf Owner Is GH_ClusterInputHook Then
-            Owner.RecordUndoEvent("Input Properties")
-          ElseIf TypeOf Owner Is GH_ClusterOutputHook Then
-            Owner.RecordUndoEvent("Output Properties")
-          Else
-            Owner.RecordUndoEvent("Hook Properties")
-          End If
-
-          Owner.CustomName = prop.CustomName
-          Owner.CustomNickName = prop.CustomNickName
-          Owner.CustomDescription = prop.CustomDescription
-          ' A new nickname changes the width, so layout must be rebuilt before repainting.
-          ExpireLayout()
-          sender.Invalidate()
-        End If
+        End Using
       End If
 
       Return MyBase.RespondToMouseDoubleClick(sender, e)
