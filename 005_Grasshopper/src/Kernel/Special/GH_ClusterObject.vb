@@ -211,8 +211,10 @@ Namespace Grasshopper.Kernel.Special
         m_doc = New GH_Document
         ' A failed document read is logged as an error on the reader rather than aborting the
         ' rest.
-        If (m_doc.Read(IO_doc) = False) Then reader.AddMessage("Cluster deserialization failed", GH_IO.Serialization.GH_Message_Type.error)
-        m_doc = Nothing
+        If (m_doc.Read(IO_doc) = False) Then
+          reader.AddMessage("Cluster deserialization failed", GH_IO.Serialization.GH_Message_Type.error)
+          m_doc = Nothing
+        End If
 
         Dim in_params As Integer = reader.GetInt32("ClusterInputCount")
         Dim out_params As Integer = reader.GetInt32("ClusterOutputCount")
