@@ -110,6 +110,7 @@ Namespace Grasshopper.Kernel
       Dim mesh As Mesh = Nothing
       If (ToMesh_Primary(data, mesh)) Then
         Dim amp As AreaMassProperties = AreaMassProperties.Compute(mesh)
+        If amp Is Nothing Then Return False
         destination = Math.Abs(amp.Area)
         Return True
       End If
