@@ -22,10 +22,11 @@ Namespace Grasshopper.Kernel
     Public Sub DisplayProperties()
 
       ' The editor is handed this instance itself, and ShowDialog blocks until the dialog closes.
-      Dim _edit As New GH_DocumentPropertiesEditor
-      _edit.SetDocumentProperties(Me)
-      GH_WindowsFormUtil.CenterFormOnCursor(_edit, True)
-      _edit.ShowDialog(Instances.DocumentEditor)
+      Using _edit As New GH_DocumentPropertiesEditor
+        _edit.SetDocumentProperties(Me)
+        GH_WindowsFormUtil.CenterFormOnCursor(_edit, True)
+        _edit.ShowDialog(Instances.DocumentEditor)
+      End Using
 
     End Sub
 
