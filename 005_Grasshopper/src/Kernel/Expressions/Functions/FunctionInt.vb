@@ -8,9 +8,13 @@ Namespace Grasshopper.Kernel.Expressions.Functions
       Test_NumericParam(args(0))
 
       If args(0).Type = GH_VariantType.double Then
-        ' Int rounds toward negative infinity, so Int(-2.5) is -3. CInt then throws for results
-        ' outside Int32.
-        Return New GH_Variant(CInt(Int(args(0)._Double)))
+        ' Int rounds toward negative infinity, so Int(-2.5) is -3. Results outside Int32 stay
+        ' double.
+        Dim intValue As Double = Int(args(0)._Double)
+        If intValue >= Integer.MinValue AndAlso intValue <= Integer.MaxValue Then
+          Return New GH_Variant(CInt(intValue))
+        End If
+        Return New GH_Variant(intValue)
       ElseIf args(0).Type = GH_VariantType.int Then
         Return New GH_Variant(args(0)._Int)
       Else
