@@ -20,9 +20,13 @@ Namespace Grasshopper.Kernel.Expressions.Functions
       Test_NumericParam(args(0), True)
 
       If args(0).Type = GH_VariantType.double Then
-        ' For example, Floor(-2.5) is -3, returned as an int. CInt throws OverflowException for
-        ' results outside the Int32 range.
-        Return New GH_Variant(CInt(Math.Floor(args(0)._Double)))
+        ' For example, Floor(-2.5) is -3, returned as an int. Results outside the Int32 range
+        ' stay double.
+        Dim floorValue As Double = Math.Floor(args(0)._Double)
+        If floorValue >= Integer.MinValue AndAlso floorValue <= Integer.MaxValue Then
+          Return New GH_Variant(CInt(floorValue))
+        End If
+        Return New GH_Variant(floorValue)
       ElseIf args(0).Type = GH_VariantType.int Then
         Return New GH_Variant(args(0)._Int)
       ElseIf args(0).Type = GH_VariantType.complex Then
