@@ -20,9 +20,13 @@ Namespace Grasshopper.Kernel.Expressions.Functions
       Test_NumericParam(args(0), True)
 
       If args(0).Type = GH_VariantType.double Then
-        ' For example, Ceiling(2.1) is 3 and Ceiling(-2.1) is -2, returned as ints. CInt throws
-        ' OverflowException outside the Int32 range.
-        Return New GH_Variant(CInt(Math.Ceiling(args(0)._Double)))
+        ' For example, Ceiling(2.1) is 3 and Ceiling(-2.1) is -2, returned as ints. Results
+        ' outside the Int32 range stay double.
+        Dim ceilingValue As Double = Math.Ceiling(args(0)._Double)
+        If ceilingValue >= Integer.MinValue AndAlso ceilingValue <= Integer.MaxValue Then
+          Return New GH_Variant(CInt(ceilingValue))
+        End If
+        Return New GH_Variant(ceilingValue)
       ElseIf args(0).Type = GH_VariantType.int Then
         Return New GH_Variant(args(0)._Int)
       ElseIf args(0).Type = GH_VariantType.complex Then
