@@ -517,6 +517,13 @@ Public Class KernelJobsTests
     document.UndoServer.PerformUndo()
     Resolve(document)
     Assert.Equal("0=3,5,7", Spec(numbers.VolatileData))
+
+    ' 0! is 1, as any non-negative whole number has a factorial.
+    Dim factorial As Param_Integer = Place(Of Param_Integer)(document)
+    factorial.AddSource(Tree(document, "0=0,3"))
+    TypeExpression(factorial, "x!")
+    Resolve(document)
+    Assert.Equal("0=1,6", Spec(factorial.VolatileData))
   End Sub
 
   Private Shared Sub TypeExpression(ByVal param As IGH_Param, ByVal expression As String)
