@@ -524,6 +524,13 @@ Public Class KernelJobsTests
     TypeExpression(factorial, "x!")
     Resolve(document)
     Assert.Equal("0=1,6", Spec(factorial.VolatileData))
+
+    ' Fix keeps the whole part of a number beyond the Int32 range.
+    Dim fixed As Param_Number = Place(Of Param_Number)(document)
+    fixed.AddSource(Tree(document, "0=10000000000.5"))
+    TypeExpression(fixed, "Fix(x)")
+    Resolve(document)
+    Assert.Equal(10000000000.0, DirectCast(fixed.VolatileData.AllData(True).Single(), GH_Number).Value)
   End Sub
 
   Private Shared Sub TypeExpression(ByVal param As IGH_Param, ByVal expression As String)
