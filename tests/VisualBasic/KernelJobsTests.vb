@@ -531,6 +531,13 @@ Public Class KernelJobsTests
     TypeExpression(fixed, "Fix(x)")
     Resolve(document)
     Assert.Equal(10000000000.0, DirectCast(fixed.VolatileData.AllData(True).Single(), GH_Number).Value)
+
+    ' A vector pulled into a plane is given in that plane's coordinates.
+    Dim pulled As Param_Vector = Place(Of Param_Vector)(document)
+    pulled.PersistentData.Append(New GH_Vector(New Vector3d(6, 2, 0)))
+    TypeExpression(pulled, "x<pull>{{5,0,0},{1,0,0},{0,1,0}}")
+    Resolve(document)
+    Assert.Equal(New Vector3d(1, 2, 0), DirectCast(pulled.VolatileData.AllData(True).Single(), GH_Vector).Value)
   End Sub
 
   Private Shared Sub TypeExpression(ByVal param As IGH_Param, ByVal expression As String)
