@@ -538,6 +538,13 @@ Public Class KernelJobsTests
     TypeExpression(pulled, "x<pull>{{5,0,0},{1,0,0},{0,1,0}}")
     Resolve(document)
     Assert.Equal(New Vector3d(1, 2, 0), DirectCast(pulled.VolatileData.AllData(True).Single(), GH_Vector).Value)
+
+    ' .imaginary and .real name the parts of a complex number.
+    Dim swapped As Param_Complex = Place(Of Param_Complex)(document)
+    swapped.PersistentData.Append(New GH_ComplexNumber(New Complex(3, 4)))
+    TypeExpression(swapped, "{x.imaginary, x.real}")
+    Resolve(document)
+    Assert.Equal(New Complex(4, 3), DirectCast(swapped.VolatileData.AllData(True).Single(), GH_ComplexNumber).Value)
   End Sub
 
   Private Shared Sub TypeExpression(ByVal param As IGH_Param, ByVal expression As String)
