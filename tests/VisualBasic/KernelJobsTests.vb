@@ -545,6 +545,13 @@ Public Class KernelJobsTests
     TypeExpression(swapped, "{x.imaginary, x.real}")
     Resolve(document)
     Assert.Equal(New Complex(4, 3), DirectCast(swapped.VolatileData.AllData(True).Single(), GH_ComplexNumber).Value)
+
+    ' Round to 16 places, more than a double keeps, leaves the number as it is.
+    Dim rounded As Param_Number = Place(Of Param_Number)(document)
+    rounded.AddSource(Tree(document, "0=0.1"))
+    TypeExpression(rounded, "Round(x, 16)*2")
+    Resolve(document)
+    Assert.Equal(0.2, DirectCast(rounded.VolatileData.AllData(True).Single(), GH_Number).Value)
   End Sub
 
   Private Shared Sub TypeExpression(ByVal param As IGH_Param, ByVal expression As String)
