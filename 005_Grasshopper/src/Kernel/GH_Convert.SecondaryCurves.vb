@@ -396,19 +396,19 @@ Namespace Grasshopper.Kernel
           Dim sph = CType(data, Sphere)
           Dim trg = sph.ToRevSurface()
           rc = trg
-          Return True
+          Return rc IsNot Nothing
 
         Case GH_TypeLib.id_rc_torus
           Dim tor = CType(data, Torus)
           Dim trg = tor.ToRevSurface()
           rc = trg
-          Return True
+          Return rc IsNot Nothing
 
         Case GH_TypeLib.id_rc_cone
           Dim con = CType(data, Cone)
           Dim trg = con.ToRevSurface()
           rc = trg
-          Return True
+          Return rc IsNot Nothing
 
         Case GH_TypeLib.id_guid,
                GH_TypeLib.id_gh_guid
