@@ -180,4 +180,12 @@ Public Class KernelTests
     Assert.Equal(System.Drawing.Color.Red.ToArgb(), colour.ToArgb())
     Assert.False(GH_Convert.ToColor(New GH_String("banana"), colour, GH_Conversion.Both))
   End Sub
+
+  <Fact>
+  Public Sub PolylineDomainSpansItsSegments()
+    Dim polyline As New Rhino.Geometry.Polyline({New Rhino.Geometry.Point3d(0, 0, 0), New Rhino.Geometry.Point3d(1, 0, 0), New Rhino.Geometry.Point3d(1, 1, 0)})
+    Dim domain As Rhino.Geometry.Interval
+    Assert.True(GH_Convert.ToInterval(polyline, domain, GH_Conversion.Both))
+    Assert.Equal(New Rhino.Geometry.PolylineCurve(polyline).Domain, domain)
+  End Sub
 End Class
