@@ -188,4 +188,12 @@ Public Class KernelTests
     Assert.True(GH_Convert.ToInterval(polyline, domain, GH_Conversion.Both))
     Assert.Equal(New Rhino.Geometry.PolylineCurve(polyline).Domain, domain)
   End Sub
+
+  <Fact>
+  Public Sub ConeConvertsToACappedBrep()
+    Dim cone As New Rhino.Geometry.Cone(Rhino.Geometry.Plane.WorldXY, 2.0, 1.0)
+    Dim brep As Rhino.Geometry.Brep = Nothing
+    Assert.True(GH_Convert.ToBrep(cone, brep, GH_Conversion.Both))
+    Assert.True(brep.IsSolid)
+  End Sub
 End Class
