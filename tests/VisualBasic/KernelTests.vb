@@ -196,4 +196,10 @@ Public Class KernelTests
     Assert.True(GH_Convert.ToBrep(cone, brep, GH_Conversion.Both))
     Assert.True(brep.IsSolid)
   End Sub
+
+  <Fact>
+  Public Sub IdOfNoObjectConvertsToNoExtrusion()
+    Dim extrusion As Rhino.Geometry.Extrusion = Nothing
+    Assert.False(GH_Convert.ToExtrusion(Guid.NewGuid(), extrusion, GH_Conversion.Both))
+  End Sub
 End Class
