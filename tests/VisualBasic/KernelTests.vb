@@ -202,4 +202,10 @@ Public Class KernelTests
     Dim extrusion As Rhino.Geometry.Extrusion = Nothing
     Assert.False(GH_Convert.ToExtrusion(Guid.NewGuid(), extrusion, GH_Conversion.Both))
   End Sub
+
+  <Fact>
+  Public Sub MeshWithoutFacesConvertsToNoSubD()
+    Dim subd As Rhino.Geometry.SubD = Nothing
+    Assert.False(GH_Convert.ToSubD(New Rhino.Geometry.Mesh(), subd, GH_Conversion.Both))
+  End Sub
 End Class
