@@ -208,4 +208,10 @@ Public Class KernelTests
     Dim subd As Rhino.Geometry.SubD = Nothing
     Assert.False(GH_Convert.ToSubD(New Rhino.Geometry.Mesh(), subd, GH_Conversion.Both))
   End Sub
+
+  <Fact>
+  Public Sub MeshWithoutFacesConvertsToNoNumber()
+    Dim value As Double
+    Assert.False(GH_Convert.ToDouble(New Rhino.Geometry.Mesh(), value, GH_Conversion.Both))
+  End Sub
 End Class
