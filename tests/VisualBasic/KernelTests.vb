@@ -214,4 +214,10 @@ Public Class KernelTests
     Dim value As Double
     Assert.False(GH_Convert.ToDouble(New Rhino.Geometry.Mesh(), value, GH_Conversion.Both))
   End Sub
+
+  <Fact>
+  Public Sub EmptyBlockInstanceGivesNoPlane()
+    Dim plane As Rhino.Geometry.Plane
+    Assert.False(GH_Convert.ToPlane(New GH_InstanceReference(), plane, GH_Conversion.Both))
+  End Sub
 End Class
