@@ -220,4 +220,23 @@ Public Class KernelTests
     Dim plane As Rhino.Geometry.Plane
     Assert.False(GH_Convert.ToPlane(New GH_InstanceReference(), plane, GH_Conversion.Both))
   End Sub
+
+  <Fact>
+  Public Sub DownstreamSearchKeepsItsFilterPastTheFirstRecipient()
+    Dim document As GH_Document = NewDocument()
+    Dim source As Param_Number = Numbers(document, 1)
+    Dim graft As New GH_GraftTreeComponent()
+    document.AddObject(graft, False)
+    graft.Params.Input(0).AddSource(source)
+    Dim flatten As New GH_FlattenTreeComponent()
+    document.AddObject(flatten, False)
+    flatten.Params.Input(0).AddSource(graft.Params.Output(0))
+    Dim result As New Param_Number()
+    document.AddObject(result, False)
+    result.AddSource(flatten.Params.Output(0))
+
+    ' Components only: the param at the end of the chain is left out.
+    Dim found = document.FindAllDownstreamObjects(source, Function(obj) TypeOf obj Is IGH_Component)
+    Assert.Equal(New IGH_ActiveObject() {graft, flatten}, found)
+  End Sub
 End Class
