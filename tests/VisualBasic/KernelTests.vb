@@ -239,4 +239,27 @@ Public Class KernelTests
     Dim found = document.FindAllDownstreamObjects(source, Function(obj) TypeOf obj Is IGH_Component)
     Assert.Equal(New IGH_ActiveObject() {graft, flatten}, found)
   End Sub
+
+  ''' <summary>A number param that counts the times it is told it left a document.</summary>
+  Private Class RemovalCountingParam
+    Inherits Param_Number
+    Public Removals As Integer
+    Public Overrides Sub RemovedFromDocument(ByVal document As GH_Document)
+      Removals += 1
+      MyBase.RemovedFromDocument(document)
+    End Sub
+  End Class
+
+  <Fact>
+  Public Sub RemovingObjectsTellsOnlyThoseTheDocumentHeld()
+    Dim document As GH_Document = NewDocument()
+    Dim held As New RemovalCountingParam()
+    document.AddObject(held, False)
+    Dim elsewhere As New RemovalCountingParam()
+    NewDocument().AddObject(elsewhere, False)
+
+    Assert.Equal(1, document.RemoveObjects({held, elsewhere}, False))
+    Assert.Equal(1, held.Removals)
+    Assert.Equal(0, elsewhere.Removals)
+  End Sub
 End Class
