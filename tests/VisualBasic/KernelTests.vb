@@ -262,4 +262,38 @@ Public Class KernelTests
     Assert.Equal(1, held.Removals)
     Assert.Equal(0, elsewhere.Removals)
   End Sub
+
+  <Fact>
+  Public Sub FileWatcherHoldsAChangeWhileInactiveAndDropsItWhenDisposed()
+    Dim file As String = Path.Combine(Path.GetTempPath(), "kernel_" & Guid.NewGuid().ToString("N") & ".txt")
+    IO.File.WriteAllText(file, "a")
+    Dim calls As Integer = 0
+    Dim watcher As GH_FileWatcher = GH_FileWatcher.CreateFileWatcher(file, GH_FileWatcherEvents.Changed,
+      Sub(sender As GH_FileWatcher, name As String, change As WatcherChangeTypes) Threading.Interlocked.Increment(calls))
+    Try
+      ' No editor here: the change is reported on the watcher's own thread, a second after it.
+      watcher.InvokeOnDefaultThread = False
+      watcher.Buffer = TimeSpan.FromSeconds(1)
+
+      ' A change still waiting when the watcher goes inactive is held, then reported once it is active again.
+      IO.File.AppendAllText(file, "b")
+      Threading.Thread.Sleep(400)
+      watcher.Active = False
+      Threading.Thread.Sleep(1500)
+      Assert.Equal(0, calls)
+      watcher.Active = True
+      Threading.Thread.Sleep(2000)
+      Assert.Equal(1, calls)
+
+      ' A change still waiting when the watcher is disposed is never reported.
+      IO.File.AppendAllText(file, "c")
+      Threading.Thread.Sleep(400)
+      watcher.Dispose()
+      Threading.Thread.Sleep(1500)
+      Assert.Equal(1, calls)
+    Finally
+      watcher.Dispose()
+      IO.File.Delete(file)
+    End Try
+  End Sub
 End Class
