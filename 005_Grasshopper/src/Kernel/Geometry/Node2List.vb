@@ -43,6 +43,7 @@ Namespace Grasshopper.Kernel.Geometry
       End Get
       Set(value As Node2)
         m_nodes(i) = value
+        m_sort = NodeListSort.none
       End Set
     End Property
     Public ReadOnly Property Count As Integer
