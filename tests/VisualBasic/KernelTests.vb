@@ -296,4 +296,14 @@ Public Class KernelTests
       IO.File.Delete(file)
     End Try
   End Sub
+
+  <Fact>
+  Public Sub DatesTakeTheOrdinalOfTheirDay()
+    Assert.Contains(" 1st 2024", GH_Format.FormatDate(New Date(2024, 3, 1)))
+    ' 11, 12 and 13 take "th" although they end in 1, 2 and 3.
+    Assert.Contains(" 11th 2024", GH_Format.FormatDate(New Date(2024, 3, 11)))
+    Assert.Contains(" 12th 2024", GH_Format.FormatDate(New Date(2024, 3, 12)))
+    Assert.Contains(" 13th 2024", GH_Format.FormatDate(New Date(2024, 3, 13)))
+    Assert.Contains(" 22nd 2024", GH_Format.FormatDate(New Date(2024, 3, 22)))
+  End Sub
 End Class
