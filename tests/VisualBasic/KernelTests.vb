@@ -306,4 +306,10 @@ Public Class KernelTests
     Assert.Contains(" 13th 2024", GH_Format.FormatDate(New Date(2024, 3, 13)))
     Assert.Contains(" 22nd 2024", GH_Format.FormatDate(New Date(2024, 3, 22)))
   End Sub
+
+  <Fact>
+  Public Sub ReflectedSignaturesShowEachParameterWithItsTypeAndPassing()
+    Dim text As String = GH_ScriptComponentUtilities.ReflectType_VB(0, "TryParse")
+    Assert.Contains("  TryParse(ByVal s As String, ByRef result As Int32&) As Boolean", text)
+  End Sub
 End Class
