@@ -26,6 +26,12 @@ Public Class KernelLeftoversTests
 
     ' One point has no hull.
     Assert.Null(Grasshopper.Kernel.Geometry.ConvexHull.Solver.ComputeHull(points.Take(1)))
+    ' Nor has one point among null nodes.
+    Dim lone As New Node2List()
+    lone.Append(New Node2(1, 1))
+    lone.Append(Nothing)
+    lone.Append(Nothing)
+    Assert.Null(Grasshopper.Kernel.Geometry.ConvexHull.Solver.ComputeHull(lone))
   End Sub
 
   <Fact>
