@@ -85,6 +85,25 @@ Public Class KernelLeftoversTests
   End Sub
 
   <Fact>
+  Public Sub NodeListSquareBoxIsACubeAndSearchesFollowASetNode()
+    Dim nodes As New Node3List()
+    nodes.Append(New Node3(0, 0, 0))
+    nodes.Append(New Node3(10, 10, 0))
+    nodes.Append(New Node3(5, 5, 2))
+    Dim x0, x1, y0, y1, z0, z1 As Double
+    Assert.True(nodes.BoundingBox(0, True, x0, x1, y0, y1, z0, z1))
+    ' X and Y both span 10, so only Z is padded, by 4 on each side.
+    Assert.Equal({10.0, 10.0, 10.0}, {x1 - x0, y1 - y0, z1 - z0})
+    Assert.Equal(-4.0, z0)
+
+    ' A node set after a sort is sorted into place by the next sort.
+    nodes.Sort(Node3List.NodeListSort.X)
+    nodes(0) = New Node3(20, 0, 0)
+    nodes.Sort(Node3List.NodeListSort.X)
+    Assert.Equal(2, nodes.BinarySearch_X(20))
+  End Sub
+
+  <Fact>
   Public Sub KernelPlaneProjectsPointsOntoItself()
     ' The kernel's own plane, made from the host's plane, beside which it lives.
     Dim plane As New Grasshopper.Kernel.Geometry.Plane(New Rhino.Geometry.Plane(New Point3d(1, 1, 0), Vector3d.XAxis, Vector3d.YAxis))
