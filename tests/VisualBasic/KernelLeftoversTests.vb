@@ -104,6 +104,19 @@ Public Class KernelLeftoversTests
   End Sub
 
   <Fact>
+  Public Sub TreeKeepsMorePointsAtOnePlaceThanItsLimit()
+    Dim tree As New Tree3d(Of Point3d)(AddressOf Tree3d(Of Point3d).Point3dConverter, New BoundingBox(New Point3d(0, 0, 0), New Point3d(1, 1, 1)), 4)
+    For i As Integer = 0 To 9
+      tree.Insert(New Point3d(0.5, 0.5, 0.5))
+    Next
+    Assert.Equal(10, tree.AllElements().Count)
+    Dim distance As Double
+    Dim closest As Point3d
+    Assert.NotNull(tree.NearestPoint(New Point3d(1, 1, 1), distance, closest))
+    Assert.Equal(New Point3d(0.5, 0.5, 0.5), closest)
+  End Sub
+
+  <Fact>
   Public Sub KernelPlaneProjectsPointsOntoItself()
     ' The kernel's own plane, made from the host's plane, beside which it lives.
     Dim plane As New Grasshopper.Kernel.Geometry.Plane(New Rhino.Geometry.Plane(New Point3d(1, 1, 0), Vector3d.XAxis, Vector3d.YAxis))
