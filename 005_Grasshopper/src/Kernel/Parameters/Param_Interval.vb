@@ -34,15 +34,15 @@ Namespace Grasshopper.Kernel.Parameters
 #End Region
 
     ''' <summary>
-    ''' Asks for one number on the command line. With a valid default, pressing Enter keeps it and
-    ''' reports accept. With NaN there is no default, so only a typed number succeeds and anything
+    ''' Asks for one number on the command line. With a valid default, pressing Enter keeps it.
+    ''' With NaN there is no default, so a typed number succeeds, Enter reports accept and anything
     ''' else cancels.
     ''' </summary>
     Protected Overloads Function Prompt_Number(ByVal prompt As String, ByRef value As Double, Optional ByVal [default] As Double = Double.NaN) As GH_GetterResult
       Dim gn As New GetNumber()
       gn.SetCommandPrompt(prompt)
+      gn.AcceptNothing(True)
       If Rhino.RhinoMath.IsValidDouble([default]) Then
-        gn.AcceptNothing(True)
         gn.SetDefaultNumber([default])
       End If
 
@@ -109,9 +109,8 @@ done:
       ' Finishing without a single interval counts as a cancel.
       If vals.Count = 0 Then Return GH_GetterResult.cancel
 
-      ' Results are appended to the incoming list, so value must already be a list when this is
-      ' called.
-      value.AddRange(vals)
+      ' The gathered intervals replace the incoming list, which the caller passes as Nothing.
+      value = vals
       Return GH_GetterResult.success
     End Function
 
