@@ -147,6 +147,8 @@ Namespace Grasshopper.Kernel.Parameters
       End If
 
       OnObjectChanged(GH_ObjectEventType.Options)
+      ' A new solution rebuilds the watchers, or removes them when synchronizing is off.
+      ExpireSolution(True)
     End Sub
 
     ''' <summary>
