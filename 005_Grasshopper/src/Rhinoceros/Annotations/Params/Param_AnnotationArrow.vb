@@ -166,6 +166,7 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
 
     Private Sub SourceWireConnected(source As IGH_Param) Implements IGH_AutocompleteAwareParam.SourceWireConnected
       If TypeOf source Is GH_ValueList Then
+        DirectCast(source, GH_ValueList).ListItems.Clear()
         PopulateValueList(DirectCast(source, GH_ValueList))
       End If
     End Sub
