@@ -567,6 +567,33 @@ Public Class KernelJobsTests
   End Sub
 
   <Fact>
+  Public Sub CultureMenuReplacesAnEmptyItemAndATypedCultureUndoes()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim culture As Param_Culture = Place(Of Param_Culture)(document)
+    Dim lcid As Func(Of Integer) = Function() DirectCast(culture.PersistentData.AllData(True).Single(), GH_Culture).Value.LCID
+    ' The one stored item is empty, as internalised from a source that gave none.
+    culture.PersistentData.Append(Nothing)
+    Using menu As New System.Windows.Forms.ContextMenuStrip()
+      culture.AppendMenuItems(menu)
+      menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().Single(Function(i) i.Text = "Set Invariant Culture").PerformClick()
+    End Using
+    Assert.Equal(Globalization.CultureInfo.InvariantCulture.LCID, lcid())
+
+    ' A culture typed in the menu box replaces it; undo brings the invariant one back.
+    Using menu As New System.Windows.Forms.ContextMenuStrip()
+      culture.AppendMenuItems(menu)
+      Dim item = menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().Single(Function(i) i.Text = "Set Culture")
+      Dim box As System.Windows.Forms.ToolStripTextBox = item.DropDown.Items.OfType(Of System.Windows.Forms.ToolStripTextBox)().Single()
+      box.Text = "fr-FR"
+      Dim onKeyDown = GetType(System.Windows.Forms.ToolStripControlHost).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+      onKeyDown.Invoke(box, New Object() {New System.Windows.Forms.KeyEventArgs(System.Windows.Forms.Keys.Enter)})
+    End Using
+    Assert.Equal(New Globalization.CultureInfo("fr-FR").LCID, lcid())
+    document.UndoServer.PerformUndo()
+    Assert.Equal(Globalization.CultureInfo.InvariantCulture.LCID, lcid())
+  End Sub
+
+  <Fact>
   Public Sub UndoAndRedoTakeBackAndRepeatEdits()
     Dim document As New GH_Document() With {.Enabled = True}
     Dim panel As GH_Panel = Place(Of GH_Panel)(document)
