@@ -772,6 +772,17 @@ Public Class KernelJobsTests
     Assert.Equal("0;0=1|0;2=2", Spec(graft.Params.Output(0).VolatileData))
   End Sub
 
+  <Fact>
+  Public Sub GenericDataUnwrapsAPointHandedOnInAnObjectWrapper()
+    ' A point handed on in an object wrapper is collected as a point.
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim data As New Param_GenericObject()
+    data.PersistentData.Append(New GH_ObjectWrapper(New Point3d(1, 2, 3)))
+    document.AddObject(data, False)
+    document.NewSolution(False)
+    Assert.Equal("1,2,3", DirectCast(data.VolatileData.AllData(True).Single(), GH_Point).Value.ToString())
+  End Sub
+
 End Class
 
 ''' <summary>
