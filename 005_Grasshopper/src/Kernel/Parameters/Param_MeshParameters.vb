@@ -64,6 +64,7 @@ Namespace Grasshopper.Kernel.Parameters
       GUI.GH_WindowsFormUtil.CenterFormOnCursor(current_dialog, True)
 
       Dim result As DialogResult = EtoExtensions.ShowDialog(current_dialog, Instances.DocumentEditor)
+      current_dialog.Dispose()
 
       If result = DialogResult.OK Then
         value = meshparams
