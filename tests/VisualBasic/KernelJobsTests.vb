@@ -594,6 +594,25 @@ Public Class KernelJobsTests
   End Sub
 
   <Fact>
+  Public Sub AngleParamSliderStartsAtTheAngleTheParamHolds()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim angle As Param_Number = Place(Of Param_Number)(document)
+    angle.AngleParameter = True
+    angle.PersistentData.Append(New GH_Number(Math.PI / 2))
+    document.NewSolution(False)
+
+    ' The menu's slider runs in degrees and gives radians through its expression, so it starts at 90.
+    Using menu As New System.Windows.Forms.ContextMenuStrip()
+      angle.AppendMenuItems(menu)
+      menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().Single(Function(i) i.Text = "Number Slider").PerformClick()
+    End Using
+    Dim slider As GH_NumberSlider = document.Objects.OfType(Of GH_NumberSlider)().Single()
+    Assert.Equal(90D, slider.Slider.Value)
+    Resolve(document)
+    Assert.Equal(Math.PI / 2, DirectCast(angle.VolatileData.AllData(True).Single(), GH_Number).Value, 6)
+  End Sub
+
+  <Fact>
   Public Sub UndoAndRedoTakeBackAndRepeatEdits()
     Dim document As New GH_Document() With {.Enabled = True}
     Dim panel As GH_Panel = Place(Of GH_Panel)(document)
