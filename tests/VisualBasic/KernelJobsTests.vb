@@ -613,6 +613,26 @@ Public Class KernelJobsTests
   End Sub
 
   <Fact>
+  Public Sub NumberParamValueListGivesItsPresetsUnderADecimalComma()
+    Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+    Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+    Try
+      Dim document As New GH_Document() With {.Enabled = True}
+      Dim numbers As Param_Number = Place(Of Param_Number)(document)
+      numbers.AddNamedValue("Half", 0.5)
+      ' The menu's value list holds the presets; the first one is selected.
+      Using menu As New System.Windows.Forms.ContextMenuStrip()
+        numbers.AppendMenuItems(menu)
+        menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().Single(Function(i) i.Text = "Value List").PerformClick()
+      End Using
+      Resolve(document)
+      Assert.Equal(0.5, DirectCast(numbers.VolatileData.AllData(True).Single(), GH_Number).Value)
+    Finally
+      Threading.Thread.CurrentThread.CurrentCulture = culture
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub UndoAndRedoTakeBackAndRepeatEdits()
     Dim document As New GH_Document() With {.Enabled = True}
     Dim panel As GH_Panel = Place(Of GH_Panel)(document)
