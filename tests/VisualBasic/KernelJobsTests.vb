@@ -633,6 +633,20 @@ Public Class KernelJobsTests
   End Sub
 
   <Fact>
+  Public Sub PointCloudParamTakesItsGumballsAwayWhenDeleted()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim clouds As Param_PointCloud = Place(Of Param_PointCloud)(document)
+    clouds.PersistentData.Append(New GH_PointCloud(New PointCloud({New Point3d(0, 0, 0), New Point3d(1, 0, 0)})))
+    Dim gumballs As Func(Of Integer) = Function() CInt(clouds.Attributes.GetType().GetProperty("GumballCount").GetValue(clouds.Attributes))
+
+    ' Selected, the param shows a gumball on each of its points; deleted, it shows none.
+    clouds.Attributes.Selected = True
+    Assert.Equal(2, gumballs())
+    document.RemoveObject(clouds, False)
+    Assert.Equal(0, gumballs())
+  End Sub
+
+  <Fact>
   Public Sub UndoAndRedoTakeBackAndRepeatEdits()
     Dim document As New GH_Document() With {.Enabled = True}
     Dim panel As GH_Panel = Place(Of GH_Panel)(document)
