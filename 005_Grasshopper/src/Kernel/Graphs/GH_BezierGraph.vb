@@ -164,6 +164,7 @@ Namespace Grasshopper.Kernel.Graphs
     End Function
     Public Overrides Function Read(ByVal reader As GH_IO.Serialization.GH_IReader) As Boolean
       MyBase.ClearGrips()
+      Me.ClearCaches()
       Me.c0_x = reader.GetDouble("cpx", 0)
       Me.c0_y = reader.GetDouble("cpy", 0)
       Me.c1_x = reader.GetDouble("cpx", 1)
