@@ -201,6 +201,7 @@ Public Class GH_ConicGraph : Inherits GH_AbstractGraph
     End Function
     Public Overrides Function Read(ByVal reader As GH_IReader) As Boolean
         Me.ClearGrips()
+        Me.DestroyCurve()
 
         Cx = reader.GetDouble("Cx")
         Cy = reader.GetDouble("Cy")
