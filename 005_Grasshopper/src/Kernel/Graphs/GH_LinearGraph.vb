@@ -94,6 +94,8 @@ Namespace Grasshopper.Kernel.Graphs
       Dim L As New Rhino.Geometry.Line(New Point3d(0, B, 0), New Point3d(1.0, A + B, 0.0))
       Dim P0 As Point3d = L.ClosestPoint(New Point3d(x0, y0, 0), False)
       Dim P1 As Point3d = L.ClosestPoint(New Point3d(x1, y1, 0), False)
+      ' Grips that land on the same point go to the line's defining points instead.
+      If P0.DistanceTo(P1) = 0.0 Then P0 = L.From : P1 = L.To
 
       x0 = P0.X : y0 = P0.Y
       x1 = P1.X : y1 = P1.Y
