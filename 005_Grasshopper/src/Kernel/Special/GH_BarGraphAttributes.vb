@@ -200,9 +200,8 @@ Namespace Grasshopper.Kernel.Special
     Protected Sub RenderAreaOutline(ByVal canvas As GH_Canvas, ByVal rec As Rectangle)
       'Render Shadow
       Dim shade As Integer = Convert.ToInt32(50.0 * GH_Canvas.ZoomFadeLow / 255.0)
-      ' The shadow alpha is scaled twice, so at full fade 255 becomes 50 and then 10.
+      ' The shadow alpha runs up to 50 at full fade.
       If shade > 5 Then
-        shade = Convert.ToInt32(50.0 * shade / 255.0)
         GH_GraphicsUtil.ShadowRectangle(canvas.Graphics, rec, 10, shade)
       End If
 
