@@ -187,9 +187,11 @@ Namespace Grasshopper.Kernel.Special
 
       If DisplayGraph Then
         Dim paths As List(Of GH_Path) = tree_builder.AllPaths
-        ' With no paths the graph stays Nothing, and the method returns before the layout is
-        ' expired.
-        If paths Is Nothing OrElse paths.Count = 0 Then Exit Sub
+        ' With no paths the graph stays Nothing, and the layout is still expired.
+        If paths Is Nothing OrElse paths.Count = 0 Then
+          Attributes.ExpireLayout()
+          Exit Sub
+        End If
         m_graphic_tree = New GH_GraphicBranch
         m_graphic_tree.GrowTree(paths)
         m_graphic_args = New GH_GraphicTreeDisplayArgs
