@@ -58,6 +58,9 @@ Namespace Grasshopper.Kernel.Special
 
     Public Overrides Sub ExpireLayout()
       MyBase.ExpireLayout()
+      If r_arrowshape IsNot Nothing Then r_arrowshape.Dispose()
+      If r_arrowface1 IsNot Nothing Then r_arrowface1.Dispose()
+      If r_arrowface2 IsNot Nothing Then r_arrowface2.Dispose()
       r_arrowshape = Nothing
       r_arrowface1 = Nothing
       r_arrowface2 = Nothing
