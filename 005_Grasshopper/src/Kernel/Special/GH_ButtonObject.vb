@@ -190,6 +190,7 @@ Namespace Grasshopper.Kernel.Special
         Me.RecordUndoEvent("Button Expression")
         Me.ExpressionPressed = sender.Text
         Me.EvaluateExpressions()
+        Me.ExpireSolution(True)
       End If
     End Sub
     Private Sub Menu_ExpressionTextChanged(ByVal sender As GH_MenuTextBox, ByVal text As String)
