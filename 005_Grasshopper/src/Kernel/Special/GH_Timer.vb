@@ -367,8 +367,8 @@ Namespace Grasshopper.Kernel.Special
       doc.NewSolution(False)
 
       ' Restarts with a full interval counted from the end of the solution. A 1000 ms timer whose
-      ' solution takes 300 ms therefore fires about every 1300 ms.
-      m_timer.Change(m_interval, m_interval)
+      ' solution takes 300 ms therefore fires about every 1300 ms. A locked timer stays stopped.
+      If (Not Me.Locked) Then m_timer.Change(m_interval, m_interval)
     End Sub
 
 #End Region
@@ -465,9 +465,6 @@ Namespace Grasshopper.Kernel.Special
 
       ' Locks before applying the interval so the setter cannot start the timer mid-read.
       Me.Locked = True
-      ' -1 is below the minimum, so the setter clamps it to 10 and raises its error before the
-      ' stored interval is applied.
-      Me.Interval = m_infinite
       Me.DrawWires = reader.GetBoolean("TimerWires")
       Me.Interval = reader.GetInt32("TimerInterval")
       ' The enabled state is applied last, so a loaded enabled timer starts with the loaded
@@ -550,8 +547,12 @@ Namespace Grasshopper.Kernel.Special
             If Not (m_target Is Nothing) Then
               Dim bnds As Rectangle = GH_Convert.ToRectangle(m_target.Attributes.Bounds)
               bnds.Inflate(2, 2)
-              sender.Graphics.FillRectangle(New SolidBrush(light), bnds)
-              sender.Graphics.DrawRectangle(New Pen(dark), bnds)
+              Using fill As New SolidBrush(light)
+                sender.Graphics.FillRectangle(fill, bnds)
+              End Using
+              Using edge As New Pen(dark)
+                sender.Graphics.DrawRectangle(edge, bnds)
+              End Using
             End If
             GH_TimerAttributes.RenderTimerConnection(sender.Graphics, pt_A, pt_B, dark)
             sender.Regen_Finalize()
