@@ -137,6 +137,25 @@ Public Class KernelGraphMapperTests
   End Sub
 
   <Fact>
+  Public Sub LinearGraphKeepsItsSlopeWhenItsGripsFallOnOnePoint()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim source As New Param_Number()
+    source.PersistentData.Append(New GH_Number(0.25))
+    document.AddObject(source, False)
+    Dim mapper As New EH_GraphMapper()
+    document.AddObject(mapper, False)
+    mapper.AddSource(source)
+    Dim linear As New GH_LinearGraph()
+    linear.PrepareForUse()
+    ' y = 1 - x lies square to the default grips (0.25, 0.25) and (0.75, 0.75).
+    linear.SetFromParameters(-1.0, 1.0)
+    ' A touched grip rebuilds the line from the grips.
+    linear.Grips(0).OnGripChanged(False)
+    mapper.Container = New GH_GraphContainer(linear)
+    Assert.Equal("0.75", Solve(document, source, mapper))
+  End Sub
+
+  <Fact>
   Public Sub LightParamColoursItsLightsFromAGradientPreset()
     Dim param As Param_Light = DirectCast(s_server.EmitObject(New Guid("{8b7fc1e5-fbab-44e0-99e5-48e9804a1a80}")), Param_Light)
     Dim document As New GH_Document() With {.Enabled = True}
