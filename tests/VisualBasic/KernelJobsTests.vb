@@ -391,6 +391,11 @@ Public Class KernelJobsTests
     Assert.NotEmpty(KernelTests.Messages(slider, GH_RuntimeMessageLevel.Error))
     Assert.Contains("could not be evaluated", KernelTests.Messages(button, GH_RuntimeMessageLevel.Error))
     Assert.Contains("The expression of item 'Bad' could not be evaluated", KernelTests.Messages(list, GH_RuntimeMessageLevel.Error))
+
+    ' A pressed value typed into the button's menu is taken by the next solution.
+    TypeExpression(button, "7", "Pressed state")
+    document.NewSolution(False)
+    Assert.Equal("7", String.Join(",", button.VolatileData.AllData(True).Select(Function(g) g.ToString())))
   End Sub
 
   <Fact>
@@ -554,10 +559,10 @@ Public Class KernelJobsTests
     Assert.Equal(0.2, DirectCast(rounded.VolatileData.AllData(True).Single(), GH_Number).Value)
   End Sub
 
-  Private Shared Sub TypeExpression(ByVal param As IGH_Param, ByVal expression As String)
+  Private Shared Sub TypeExpression(ByVal param As IGH_Param, ByVal expression As String, Optional ByVal itemText As String = "Expression")
     Using menu As New System.Windows.Forms.ContextMenuStrip()
       param.AppendMenuItems(menu)
-      Dim item = menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().Single(Function(i) i.Text = "Expression")
+      Dim item = menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().Single(Function(i) i.Text = itemText)
       Dim box As System.Windows.Forms.ToolStripTextBox = item.DropDown.Items.OfType(Of System.Windows.Forms.ToolStripTextBox)().Single()
       box.Text = expression
       ' Enter in the box commits the text.
