@@ -445,6 +445,7 @@ Public Class KernelJobsTests
       Assert.Equal(New IGH_DocumentObject() {find(slider), find(toggle)}, openedGroup.Objects().ToArray())
       Dim openedTimer As GH_Timer = DirectCast(find(timer), GH_Timer)
       Assert.Equal(250, openedTimer.Interval)
+      Assert.Empty(KernelTests.Messages(openedTimer, GH_RuntimeMessageLevel.Error))
       Assert.Same(find(slider), openedTimer.Target(0))
     Finally
       If IO.File.Exists(file) Then IO.File.Delete(file)
