@@ -65,7 +65,7 @@ Namespace Grasshopper.Kernel.Parameters
       If go.GetMultiple(1, 0) <> Input.GetResult.Object Then Return GH_GetterResult.cancel
 
       ' One wrapper per picked object, in the order Objects returns them.
-      values.AddRange(go.Objects().Select(Function(objRef) New GH_Light(TryCast(objRef.Geometry(), Light))))
+      values = go.Objects().Select(Function(objRef) New GH_Light(TryCast(objRef.Geometry(), Light))).ToList()
 
       Return GH_GetterResult.success
     End Function
