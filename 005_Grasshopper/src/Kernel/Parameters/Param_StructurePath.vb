@@ -188,13 +188,16 @@ Namespace Grasshopper.Kernel.Parameters
     End Function
 
     ''' <summary>
-    ''' Only a complex variant converts back. Nothing, or any other result type, yields Nothing.
+    ''' Complex, real and integer variants convert back; real and integer values get a zero
+    ''' imaginary part. Nothing, or any other result type, yields Nothing.
     ''' </summary>
     Protected Overrides Function ConvertVar2T(var As GH_Variant) As GH_ComplexNumber
       If var Is Nothing Then Return Nothing
       Select Case var.Type
         Case GH_VariantType.complex
           Return New GH_ComplexNumber(var._Complex)
+        Case GH_VariantType.double, GH_VariantType.int
+          Return New GH_ComplexNumber(New Complex(var._Double, 0.0))
       End Select
       Return Nothing
     End Function
