@@ -552,6 +552,13 @@ Public Class KernelJobsTests
     Resolve(document)
     Assert.Equal(New Complex(4, 3), DirectCast(swapped.VolatileData.AllData(True).Single(), GH_ComplexNumber).Value)
 
+    ' A real result is kept as a complex number with no imaginary part.
+    Dim real As Param_Complex = Place(Of Param_Complex)(document)
+    real.PersistentData.Append(New GH_ComplexNumber(New Complex(3, 4)))
+    TypeExpression(real, "x.real")
+    Resolve(document)
+    Assert.Equal(New Complex(3, 0), DirectCast(real.VolatileData.AllData(True).Single(), GH_ComplexNumber).Value)
+
     ' Round to 16 places, more than a double keeps, leaves the number as it is.
     Dim rounded As Param_Number = Place(Of Param_Number)(document)
     rounded.AddSource(Tree(document, "0=0.1"))
@@ -943,6 +950,17 @@ Public Class KernelJobsHostTests
       Console.SetIn(typed)
     End Try
     Assert.Equal("3,4,0", DirectCast(vectors.PersistentData.AllData(True).Single(), GH_Vector).Value.ToString())
+
+    ' A light typed at the prompt becomes the light param's data.
+    Dim lights As Param_Light = DirectCast(s_server.EmitObject(New Param_Light().ComponentGuid), Param_Light)
+    document.AddObject(lights, False)
+    Console.SetIn(New IO.StringReader(host.Objects.Add(New Rhino.Geometry.Light()).ToString() & vbLf & vbLf))
+    Try
+      Click(lights, "Set many Lights")
+    Finally
+      Console.SetIn(typed)
+    End Try
+    Assert.Equal(1, lights.PersistentData.DataCount)
 
     ' The picks are the host's selected objects.
     host.Objects.Find(lineId).Select(True)
