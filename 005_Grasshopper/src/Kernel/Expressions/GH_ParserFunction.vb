@@ -255,6 +255,14 @@ Namespace Grasshopper.Kernel.Expressions
       Throw New GH_SignatureException(New List(Of GH_Variant)({var}), FriendlyName)
     End Function
 
+    ''' <summary>
+    ''' A whole number as an integer variant, or as a double variant outside the Int32 range.
+    ''' </summary>
+    Protected Shared Function WholeNumberVariant(ByVal value As Double) As GH_Variant
+      If value >= Integer.MinValue AndAlso value <= Integer.MaxValue Then Return New GH_Variant(CInt(value))
+      Return New GH_Variant(value)
+    End Function
+
 
 #End Region
 

@@ -22,11 +22,7 @@ Namespace Grasshopper.Kernel.Expressions.Functions
       If args(0).Type = GH_VariantType.double Then
         ' For example, Ceiling(2.1) is 3 and Ceiling(-2.1) is -2, returned as ints. Results
         ' outside the Int32 range stay double.
-        Dim ceilingValue As Double = Math.Ceiling(args(0)._Double)
-        If ceilingValue >= Integer.MinValue AndAlso ceilingValue <= Integer.MaxValue Then
-          Return New GH_Variant(CInt(ceilingValue))
-        End If
-        Return New GH_Variant(ceilingValue)
+        Return WholeNumberVariant(Math.Ceiling(args(0)._Double))
       ElseIf args(0).Type = GH_VariantType.int Then
         Return New GH_Variant(args(0)._Int)
       ElseIf args(0).Type = GH_VariantType.complex Then

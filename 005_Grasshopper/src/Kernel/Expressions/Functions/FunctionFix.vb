@@ -10,11 +10,7 @@ Namespace Grasshopper.Kernel.Expressions.Functions
       If args(0).Type = GH_VariantType.double Then
         ' Fix rounds toward zero, so Fix(-2.5) is -2. Other types return Nothing rather than
         ' throwing.
-        Dim fixedValue As Double = Fix(args(0)._Double)
-        If fixedValue >= Integer.MinValue AndAlso fixedValue <= Integer.MaxValue Then
-          Return New GH_Variant(CInt(fixedValue))
-        End If
-        Return New GH_Variant(fixedValue)
+        Return WholeNumberVariant(Fix(args(0)._Double))
       ElseIf args(0).Type = GH_VariantType.int Then
         Return New GH_Variant(args(0)._Int)
       Else

@@ -22,11 +22,7 @@ Namespace Grasshopper.Kernel.Expressions.Functions
       If args(0).Type = GH_VariantType.double Then
         ' For example, Floor(-2.5) is -3, returned as an int. Results outside the Int32 range
         ' stay double.
-        Dim floorValue As Double = Math.Floor(args(0)._Double)
-        If floorValue >= Integer.MinValue AndAlso floorValue <= Integer.MaxValue Then
-          Return New GH_Variant(CInt(floorValue))
-        End If
-        Return New GH_Variant(floorValue)
+        Return WholeNumberVariant(Math.Floor(args(0)._Double))
       ElseIf args(0).Type = GH_VariantType.int Then
         Return New GH_Variant(args(0)._Int)
       ElseIf args(0).Type = GH_VariantType.complex Then

@@ -10,11 +10,7 @@ Namespace Grasshopper.Kernel.Expressions.Functions
       If args(0).Type = GH_VariantType.double Then
         ' Int rounds toward negative infinity, so Int(-2.5) is -3. Results outside Int32 stay
         ' double.
-        Dim intValue As Double = Int(args(0)._Double)
-        If intValue >= Integer.MinValue AndAlso intValue <= Integer.MaxValue Then
-          Return New GH_Variant(CInt(intValue))
-        End If
-        Return New GH_Variant(intValue)
+        Return WholeNumberVariant(Int(args(0)._Double))
       ElseIf args(0).Type = GH_VariantType.int Then
         Return New GH_Variant(args(0)._Int)
       Else
