@@ -586,21 +586,11 @@ Public Class KernelJobsTests
     Dim lcid As Func(Of Integer) = Function() DirectCast(culture.PersistentData.AllData(True).Single(), GH_Culture).Value.LCID
     ' The one stored item is empty, as internalised from a source that gave none.
     culture.PersistentData.Append(Nothing)
-    Using menu As New System.Windows.Forms.ContextMenuStrip()
-      culture.AppendMenuItems(menu)
-      menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().Single(Function(i) i.Text = "Set Invariant Culture").PerformClick()
-    End Using
+    KernelJobsHostTests.Click(culture, "Set Invariant Culture")
     Assert.Equal(Globalization.CultureInfo.InvariantCulture.LCID, lcid())
 
     ' A culture typed in the menu box replaces it; undo brings the invariant one back.
-    Using menu As New System.Windows.Forms.ContextMenuStrip()
-      culture.AppendMenuItems(menu)
-      Dim item = menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().Single(Function(i) i.Text = "Set Culture")
-      Dim box As System.Windows.Forms.ToolStripTextBox = item.DropDown.Items.OfType(Of System.Windows.Forms.ToolStripTextBox)().Single()
-      box.Text = "fr-FR"
-      Dim onKeyDown = GetType(System.Windows.Forms.ToolStripControlHost).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-      onKeyDown.Invoke(box, New Object() {New System.Windows.Forms.KeyEventArgs(System.Windows.Forms.Keys.Enter)})
-    End Using
+    TypeExpression(culture, "fr-FR", "Set Culture")
     Assert.Equal(New Globalization.CultureInfo("fr-FR").LCID, lcid())
     document.UndoServer.PerformUndo()
     Assert.Equal(Globalization.CultureInfo.InvariantCulture.LCID, lcid())
@@ -615,10 +605,7 @@ Public Class KernelJobsTests
     document.NewSolution(False)
 
     ' The menu's slider runs in degrees and gives radians through its expression, so it starts at 90.
-    Using menu As New System.Windows.Forms.ContextMenuStrip()
-      angle.AppendMenuItems(menu)
-      menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().Single(Function(i) i.Text = "Number Slider").PerformClick()
-    End Using
+    KernelJobsHostTests.Click(angle, "Number Slider")
     Dim slider As GH_NumberSlider = document.Objects.OfType(Of GH_NumberSlider)().Single()
     Assert.Equal(90D, slider.Slider.Value)
     Resolve(document)
@@ -634,10 +621,7 @@ Public Class KernelJobsTests
       Dim numbers As Param_Number = Place(Of Param_Number)(document)
       numbers.AddNamedValue("Half", 0.5)
       ' The menu's value list holds the presets; the first one is selected.
-      Using menu As New System.Windows.Forms.ContextMenuStrip()
-        numbers.AppendMenuItems(menu)
-        menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().Single(Function(i) i.Text = "Value List").PerformClick()
-      End Using
+      KernelJobsHostTests.Click(numbers, "Value List")
       Resolve(document)
       Assert.Equal(0.5, DirectCast(numbers.VolatileData.AllData(True).Single(), GH_Number).Value)
     Finally
@@ -1032,7 +1016,7 @@ Public Class KernelJobsHostTests
     Assert.Equal(New Point3d(2, 0, 0), DirectCast(baked.Geometry, Rhino.Geometry.Point).Location)
   End Sub
 
-  Private Shared Sub Click(ByVal obj As IGH_DocumentObject, ByVal text As String)
+  Friend Shared Sub Click(ByVal obj As IGH_DocumentObject, ByVal text As String)
     Using menu As New System.Windows.Forms.ContextMenuStrip()
       obj.AppendMenuItems(menu)
       Dim item = menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().SingleOrDefault(Function(i) i.Text = text)
