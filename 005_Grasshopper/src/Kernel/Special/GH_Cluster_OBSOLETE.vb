@@ -726,6 +726,7 @@ Namespace Grasshopper.Kernel.Special
 
         Instances.RedrawCanvas()
       End If
+      properties.Dispose()
     End Sub
 
 #Region "IGH_PreviewObject"
