@@ -146,6 +146,11 @@ Namespace Grasshopper.Kernel.Special
                     Me.m_tuneData.GrowTrack(e.CanvasLocation, Me.Center)
                     Dim a2 As Double = Me.m_tuneData.TuneAngles.Peek
                     Dim AD As Double = a2 - a1
+                    If AD > Math.PI Then AD -= (2 * Math.PI)
+                    If AD < -Math.PI Then AD += (2 * Math.PI)
+                    Me.m_tuneData.CurrentOffset += Convert.ToDecimal(AD / (2 * Math.PI))
+                    Me.Owner.Offset = Me.m_tuneData.InitialOffset + Me.m_tuneData.CurrentOffset
+                    Me.Owner.ExpireSolution(True)
 
                     Return GH_ObjectResponse.Handled
                 End If
