@@ -743,6 +743,7 @@ Namespace Grasshopper.Kernel.Special
 
           graphics.DrawString(Owner.LayerFilter, font, sb, LayerRegionField, GH_TextRenderingConstants.NearCenter)
           graphics.DrawString(Owner.NameFilter, font, sb, NameRegionField, GH_TextRenderingConstants.NearCenter)
+          sb.Dispose()
 
           ' The type filter is a bit flag set. Each type shows its "on" icon only when its bit is
           ' set.
