@@ -171,35 +171,36 @@ Namespace Grasshopper.Kernel.Special
 
 #Region "Special Functions"
     Public Sub DisplaySettingsWindow()
-      Dim form As New GH_ControlKnobOptionsForm()
-      form.KnobName = Me.NickName
-      form.DisplayFormat = Me.DisplayFormat
-      form.LimitValue = Me.Limit
-      form.MinimumValue = Me.Minimum
-      form.MaximumValue = Me.Maximum
-      form.Range = Me.Range
-      form.Value = Me.Value
-      form.Decimals = Me.Decimals
+      Using form As New GH_ControlKnobOptionsForm()
+        form.KnobName = Me.NickName
+        form.DisplayFormat = Me.DisplayFormat
+        form.LimitValue = Me.Limit
+        form.MinimumValue = Me.Minimum
+        form.MaximumValue = Me.Maximum
+        form.Range = Me.Range
+        form.Value = Me.Value
+        form.Decimals = Me.Decimals
 
-      GH_WindowsFormUtil.CenterFormOnCursor(form, True)
+        GH_WindowsFormUtil.CenterFormOnCursor(form, True)
 
-      If (form.ShowDialog(Instances.DocumentEditor) = DialogResult.OK) Then
-        ' Closing with OK without edits records no undo and triggers no recompute.
-        If (Not form.Modified) Then Exit Sub
+        If (form.ShowDialog(Instances.DocumentEditor) = DialogResult.OK) Then
+          ' Closing with OK without edits records no undo and triggers no recompute.
+          If (Not form.Modified) Then Exit Sub
 
-        ' Recorded before any assignment, so undo restores the settings as they were before the
-        ' dialog.
-        Me.RecordUndoEvent("Knob Settings")
-        Me.NickName = form.KnobName
-        Me.DisplayFormat = form.DisplayFormat
-        Me.Limit = form.LimitValue
-        Me.Minimum = form.MinimumValue
-        Me.Maximum = form.MaximumValue
-        Me.Range = form.Range
-        Me.Value = form.Value
-        Me.Decimals = form.Decimals
-        Me.ExpireSolution(True)
-      End If
+          ' Recorded before any assignment, so undo restores the settings as they were before the
+          ' dialog.
+          Me.RecordUndoEvent("Knob Settings")
+          Me.NickName = form.KnobName
+          Me.DisplayFormat = form.DisplayFormat
+          Me.Limit = form.LimitValue
+          Me.Minimum = form.MinimumValue
+          Me.Maximum = form.MaximumValue
+          Me.Range = form.Range
+          Me.Value = form.Value
+          Me.Decimals = form.Decimals
+          Me.ExpireSolution(True)
+        End If
+      End Using
     End Sub
 #End Region
 
