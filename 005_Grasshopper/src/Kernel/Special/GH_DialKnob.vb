@@ -476,6 +476,7 @@ Namespace Grasshopper.Kernel.Special
       ' angle 0 the pointer faces up.
       mx.RotateAt(Convert.ToSingle(angle), Me.Center)
       path.Transform(mx)
+      mx.Dispose()
 
       Return path
     End Function
@@ -493,6 +494,7 @@ Namespace Grasshopper.Kernel.Special
       Dim mx As Matrix = New Matrix()
       mx.RotateAt(Convert.ToSingle(angle), Me.Center)
       mx.TransformPoints(pl)
+      mx.Dispose()
 
       Dim cx As Single = pl(0).X
       Dim cy As Single = pl(0).Y
@@ -702,6 +704,7 @@ Namespace Grasshopper.Kernel.Special
           Me.ExpireSolution(True)
         End If
       End If
+      box.Dispose()
     End Sub
 
 #End Region
