@@ -78,7 +78,7 @@ Public Class GH_GeometryCacheAttributes
                 End If
             Else
                 If Not _iconHover Then
-                    Return GH_ObjectResponse.Handled
+                    Return MyBase.RespondToMouseMove(sender, e)
                 Else
                     _iconHover = False
                     sender.Invalidate()
