@@ -381,7 +381,7 @@ Namespace Grasshopper.Kernel.Special
     Private Sub OnUndoRedo(ByVal sender As Object, ByVal e As UndoRedoEventArgs)
       ' Acts once per finished undo record or redo, and only if some earlier event marked the
       ' output stale.
-      If Not (e.IsEndRecording OrElse e.IsEndRedo) Then Return
+      If Not (e.IsEndRecording OrElse e.IsEndUndo OrElse e.IsEndRedo) Then Return
       If Not m_expired Then Return
 
       Dim doc As GH_Document = OnPingDocument()
@@ -436,14 +436,26 @@ Namespace Grasshopper.Kernel.Special
         Return
       End If
 
-      Dim oldLayer As Boolean = e.OldState.Name Like LayerFilter
-      Dim newLayer As Boolean = e.NewState.Name Like LayerFilter
+      Dim oldName As String = e.OldState.Name
+      Dim newName As String = e.NewState.Name
+      If SublayerFiltering Then
+        oldName = LayerPath(e.Document, e.OldState)
+        newName = LayerPath(e.Document, e.NewState)
+      End If
+      Dim oldLayer As Boolean = oldName Like LayerFilter
+      Dim newLayer As Boolean = newName Like LayerFilter
       ' Expires when a rename moves the layer into or out of the filter, in either direction.
       If oldLayer Xor newLayer Then
         ExpireSolution(True)
         Return
       End If
     End Sub
+    Private Shared Function LayerPath(ByVal doc As RhinoDoc, ByVal lay As Layer) As String
+      Dim parent As Layer = Nothing
+      If doc IsNot Nothing AndAlso lay.ParentLayerId <> Guid.Empty Then parent = doc.Layers.FindId(lay.ParentLayerId)
+      If parent Is Nothing Then Return lay.Name
+      Return parent.FullPath & "::" & lay.Name
+    End Function
 #End Region
 
 #Region "Menu Stuff"
