@@ -623,9 +623,9 @@ Namespace Grasshopper.Kernel.Special
 
     Private Sub OnUndoRedo(sender As Object, e As UndoRedoEventArgs)
       ' Object events only set m_expired. The solution is expired here, once the undo record of a
-      ' Rhino command is about to close, so a command that touches many objects causes one
-      ' recompute. Nothing is expired while the Grasshopper document is in its Process step.
-      If m_expired AndAlso IsRelevantDocument(RhinoDoc.FromRuntimeSerialNumber(e.DocumentSerialNumber)) AndAlso e.IsBeforeEndRecording Then
+      ' Rhino command is about to close or an undo or redo has ended, so a command that touches
+      ' many objects causes one recompute. Nothing is expired while the Grasshopper document is in its Process step.
+      If m_expired AndAlso IsRelevantDocument(RhinoDoc.FromRuntimeSerialNumber(e.DocumentSerialNumber)) AndAlso (e.IsBeforeEndRecording OrElse e.IsEndUndo OrElse e.IsEndRedo) Then
         Dim doc As GH_Document = OnPingDocument()
         If (doc IsNot Nothing) AndAlso (doc.SolutionState <> GH_ProcessStep.Process) Then ExpireSolution(True)
       End If
@@ -692,9 +692,9 @@ Namespace Grasshopper.Kernel.Special
       End If
 
       ' Only a rename that moves the layer name into or out of the pattern expires the solution.
-      ' The test uses Name, not FullPath.
-      Dim filterOld As Boolean = e.OldState.Name Like LayerFilter
-      Dim filterNew As Boolean = e.NewState.Name Like LayerFilter
+      ' As in IsRelevantObject, the test uses FullPath when sublayer filtering is on.
+      Dim filterOld As Boolean = If(SublayerFiltering, e.OldState.FullPath, e.OldState.Name) Like LayerFilter
+      Dim filterNew As Boolean = If(SublayerFiltering, e.NewState.FullPath, e.NewState.Name) Like LayerFilter
       If filterOld Xor filterNew Then ' Xor - only one of the conditions can be met.
         ExpireSolution(True)
         Return
