@@ -286,6 +286,7 @@ Namespace Grasshopper.Kernel.Special
 
           graphics.DrawString(Owner.LayerFilter, GH_FontServer.StandardAdjusted, textBrush, LayerRegionField, GH_TextRenderingConstants.NearCenter)
           graphics.DrawString(Owner.NameFilter, GH_FontServer.StandardAdjusted, textBrush, NameRegionField, GH_TextRenderingConstants.NearCenter)
+          textBrush.Dispose()
 
           ' TypeFilter is a flag set. An icon is drawn as active only when its own bit is set,
           ' whatever other bits are present.
