@@ -84,10 +84,10 @@ Namespace Grasshopper.Kernel.Special
     ''' </summary>
     Public Property Parent As IGH_Attributes Implements IGH_Attributes.Parent
       Get
-        Return Me
+        Return Nothing
       End Get
       Set(value As IGH_Attributes)
-        ' The assigned value is discarded. The getter always returns this instance, so a group
+        ' The assigned value is discarded. The getter always returns Nothing, so a group
         ' never has a parent.
         Tracing.Assert(New System.Guid("{56FE3E2D-5F82-4653-A14C-5C91D34BAC0F}"), _
                                 "You cannot set the parent of a GH_GroupAttributes instance")
