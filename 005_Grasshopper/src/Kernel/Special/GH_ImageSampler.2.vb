@@ -724,9 +724,6 @@ Namespace Grasshopper.Kernel.Special
       Try
         Dim mem As New MemoryStream(raw_bytes)
         Dim rtn As New Bitmap(mem)
-        mem.Close()
-        mem.Dispose()
-        raw_bytes = Nothing
 
         ' The old image and thumbnail are disposed only after the new file has decoded. If
         ' decoding fails, the previous image stays in use.
@@ -751,6 +748,9 @@ Namespace Grasshopper.Kernel.Special
 
         rtn.Dispose()
         rtn = Nothing
+        mem.Close()
+        mem.Dispose()
+        raw_bytes = Nothing
       Catch ex As Exception
         m_hash = Guid.Empty
         Dim msg As String = String.Format("图像文件: {0}无法打开", ImageFilePath)
@@ -974,6 +974,9 @@ Namespace Grasshopper.Kernel.Special
         m_thumb.Dispose()
         m_thumb = Nothing
       End If
+      If (m_fileWatcher IsNot Nothing) Then
+        m_fileWatcher.Dispose()
+      End If
       m_fileWatcher = Nothing
       m_bitsLocked = False
       m_hash = Guid.Empty
@@ -999,6 +1002,7 @@ Namespace Grasshopper.Kernel.Special
         End If
       Else
         reader.TryGetString("FilePath", m_filePath)
+        UpdateWatcher()
       End If
 
       '2. Get image data, if it exists.
