@@ -697,9 +697,6 @@ Namespace Grasshopper.Kernel.Special
           ' does not hold the file open.
           Dim stream As New MemoryStream(data)
           Dim bmp As New Bitmap(stream)
-          stream.Close()
-          stream.Dispose()
-          stream = Nothing
           data = Nothing
 
           ' The old image and thumbnail are dropped only after the new file has decoded. A file
@@ -725,6 +722,9 @@ Namespace Grasshopper.Kernel.Special
           End Using
           bmp.Dispose()
           bmp = Nothing
+          stream.Close()
+          stream.Dispose()
+          stream = Nothing
 
         Catch ex As Exception
           ' The hash is cleared so that a later call retries the file.
@@ -969,6 +969,7 @@ Namespace Grasshopper.Kernel.Special
         m_thumb = Nothing
       End If
 
+      If m_fileWatcher IsNot Nothing Then m_fileWatcher.Dispose()
       m_fileWatcher = Nothing
 
       m_bitsLocked = False
@@ -1003,6 +1004,7 @@ Namespace Grasshopper.Kernel.Special
         End If
       Else
         reader.TryGetString("FilePath", m_filePath)
+        UpdateWatcher()
       End If
 
       ' Set simple properties.
