@@ -458,6 +458,7 @@ Namespace Grasshopper.Kernel.Special
 
       pointA = New PointF(anchor.X + 17.0F, anchor.Y - 8.0F) : pointB = New PointF(anchor.X + 11.0F, anchor.Y - 7.0F)
       pointC = New PointF(anchor.X + 11.0F, anchor.Y - 4.0F) : pointD = New PointF(anchor.X + 7.0F, anchor.Y - 2.0F)
+      leafShape.Dispose()
       leafShape = New GraphicsPath()
       leafShape.AddBezier(pointA, pointB, pointC, pointD)
       pointA = New PointF(anchor.X + 7.0F, anchor.Y - 2.0F) : pointB = New PointF(anchor.X + 12.0F, anchor.Y - 3.0F)
