@@ -273,6 +273,7 @@ Skip:
         Dim box As New RectangleF(Pivot.X - Radius, Pivot.Y - Radius, Radius * 2, Radius * 2)
         path.AddEllipse(box)
       Else
+        path.Dispose()
         path = ArrowPath(Pivot, target.Attributes.Pivot)
       End If
 
