@@ -551,7 +551,7 @@ Namespace Grasshopper.Kernel.Special
                     Me.Marks.m_box = BoundingBox.Empty
 
                     Me.UpdateAttributeData()
-                    Me.Attributes.PerformLayout()
+                    Me.Attributes.ExpireLayout()
                     Instances.RedrawCanvas()
             End Select
         End Sub
