@@ -60,6 +60,7 @@ Namespace Grasshopper.Kernel.Special
 
             Set(ByVal value As Polyline)
                 m_list(index) = value
+                m_box = BoundingBox.Empty
             End Set
 
         End Property
@@ -107,6 +108,7 @@ Namespace Grasshopper.Kernel.Special
                 If (plin.Count < 2) Then Continue For
                 ReDim apoints(plin.Count - 1)
                 Dim last As Integer = 0
+                Dim kept As Integer = 0
                 Dim x As Single = Convert.ToSingle(plin(0).X)
                 Dim y As Single = Convert.ToSingle(plin(0).Y)
                 apoints(last) = New PointF(x, y)
@@ -115,11 +117,12 @@ Namespace Grasshopper.Kernel.Special
 
                     ' Skips vertices closer than 0.5 to the last kept vertex. For example, (0,0),
                     ' (0.3,0), (1,0) keeps only (0,0) and (1,0).
-                    If plin(i).DistanceTo(plin(last)) < 0.5 Then Continue For
+                    If plin(i).DistanceTo(plin(kept)) < 0.5 Then Continue For
 
                     x = Convert.ToSingle(plin(i).X)
                     y = Convert.ToSingle(plin(i).Y)
                     last += 1
+                    kept = i
                     apoints(last) = New PointF(x, y)
 
                 Next
