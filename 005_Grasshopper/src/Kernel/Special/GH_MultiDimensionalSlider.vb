@@ -114,6 +114,7 @@ Namespace Grasshopper.Kernel.Special
                 dlg.SaveSettings(Me)
                 ExpireSolution(True)
             End If
+            dlg.Dispose()
 
         End Sub
 
