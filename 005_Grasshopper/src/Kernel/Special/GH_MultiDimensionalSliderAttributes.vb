@@ -106,20 +106,19 @@ Namespace Grasshopper.Kernel.Special
                 ' The checks run in sequence, so where boxes overlap the later one wins: Y over X
                 ' over XY. Autosave and undo are recorded once per drag, on the first move. A
                 ' click without motion records nothing.
-                If m_2d.XY_Grip_Box.Contains(e.CanvasLocation) Then
+                If m_2d.XY_Grip_Box.Contains(m_drag_point) Then
                     m_drag = DragMode.Grip
-                    Owner.TriggerAutoSave(GH_AutoSaveTrigger.object_generic)
-                    Owner.RecordUndoEvent("2D Grip drag")
                 End If
 
-                If m_2d.X_Grip_Box.Contains(e.CanvasLocation) Then
+                If m_2d.X_Grip_Box.Contains(m_drag_point) Then
                     m_drag = DragMode.GripX
-                    Owner.TriggerAutoSave(GH_AutoSaveTrigger.object_generic)
-                    Owner.RecordUndoEvent("2D Grip drag")
                 End If
 
-                If m_2d.Y_Grip_Box.Contains(e.CanvasLocation) Then
+                If m_2d.Y_Grip_Box.Contains(m_drag_point) Then
                     m_drag = DragMode.GripY
+                End If
+
+                If m_drag <> DragMode.DragStart Then
                     Owner.TriggerAutoSave(GH_AutoSaveTrigger.object_generic)
                     Owner.RecordUndoEvent("2D Grip drag")
                 End If
@@ -301,7 +300,9 @@ Namespace Grasshopper.Kernel.Special
             m_ui_box.Render(graphics, Me.Selected, Me.Owner.Locked, True)
 
             Dim SL As Rectangle = GH_Convert.ToRectangle(SliderBounds)
-            graphics.FillRectangle(New SolidBrush(Color.FromArgb(100, Color.White)), SL)
+            Using fill As New SolidBrush(Color.FromArgb(100, Color.White))
+                graphics.FillRectangle(fill, SL)
+            End Using
 
             If Owner.SliderMode = GH_MDSliderMode._2d Then
                 Render2D(graphics)
