@@ -435,7 +435,8 @@ Namespace Grasshopper.Kernel.Special
         Dim curve As Rhino.Geometry.Curve = DirectCast(item, GH_Curve).Value
         center = If(curve IsNot Nothing, curve.PointAtStart, Point3d.Unset)
       ElseIf TypeOf item Is GH_Surface Then
-        Dim face As Rhino.Geometry.BrepFace = DirectCast(item, GH_Surface).Value.Faces(0)
+        Dim srf As Rhino.Geometry.Brep = DirectCast(item, GH_Surface).Value
+        Dim face As Rhino.Geometry.BrepFace = If(srf IsNot Nothing AndAlso srf.Faces.Count > 0, srf.Faces(0), Nothing)
         ' For the first face, the domain start is used in a closed direction and the domain middle
         ' in an open one.
         center = If(face IsNot Nothing, face.PointAt(If(face.IsClosed(0), face.Domain(0).T0, face.Domain(0).Mid), If(face.IsClosed(1), face.Domain(1).T0, face.Domain(1).Mid)), Point3d.Unset)
