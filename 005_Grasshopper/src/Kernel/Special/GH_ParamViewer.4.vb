@@ -164,7 +164,10 @@ SHORTCUT:
       If (Me.DisplayGraph = True) Then
         Dim allPaths As List(Of GH_Path) = builder.AllPaths
         ' With no paths the graph stays Nothing.
-        If allPaths Is Nothing OrElse allPaths.Count = 0 Then Exit Sub
+        If allPaths Is Nothing OrElse allPaths.Count = 0 Then
+          Attributes.ExpireLayout()
+          Exit Sub
+        End If
 
         m_graphic_tree = New GH_GraphicBranch()
         m_graphic_tree.GrowTree(allPaths)
