@@ -145,8 +145,10 @@ Namespace Grasshopper.Kernel.Special
       If (Me.DisplayGraph = True) Then
         Dim paths As List(Of GH_Path) = builder.AllPaths
         ' With no paths, m_graphic_tree stays Nothing and no graph is drawn.
-        If (paths Is Nothing) Then Exit Sub
-        If (paths.Count = 0) Then Exit Sub
+        If (paths Is Nothing) OrElse (paths.Count = 0) Then
+          Me.Attributes.ExpireLayout()
+          Exit Sub
+        End If
 
         m_graphic_tree = New GH_GraphicBranch
         m_graphic_tree.GrowTree(paths)
