@@ -170,7 +170,7 @@ Namespace Grasshopper.Kernel.Special
       If (DisplayGraph) Then
         Dim paths As List(Of GH_Path) = [structure].AllPaths
         ' With no paths there is nothing to draw, and m_graphic_tree stays Nothing.
-        If (paths Is Nothing OrElse paths.Count = 0) Then Return
+        If (paths Is Nothing OrElse paths.Count = 0) Then Attributes.ExpireLayout() : Return
 
         'Construct helper.
         m_graphic_tree = New GH_GraphicBranch()
