@@ -141,8 +141,8 @@ Namespace Grasshopper.Kernel.Special
                 Dim paths As List(Of GH_Path) = tree_builder.AllPaths
                 ' A null or empty path list returns here and leaves m_graphic_tree as Nothing, so
                 ' GraphicTree must be checked for Nothing before drawing.
-                If paths Is Nothing Then Exit Sub
-                If paths.Count = 0 Then Return
+                If paths Is Nothing Then Me.Attributes.ExpireLayout() : Exit Sub
+                If paths.Count = 0 Then Me.Attributes.ExpireLayout() : Return
                 Me.m_graphic_tree = New GH_GraphicBranch()
                 Me.m_graphic_tree.GrowTree(paths)
                 Me.m_graphic_args = New GH_GraphicTreeDisplayArgs()
