@@ -119,7 +119,9 @@ Namespace Grasshopper.Kernel.Special
 
             Dim rec As Rectangle = Rectangle.FromLTRB(mid_x - 12, mid_y - 12, mid_x + 12, mid_y + 12)
             rec = Rectangle.Intersect(rec, interior)
-            GH_GraphicsUtil.RenderIcon(graphics, rec, My.Resources.Res_SignalIcons.Warning_24x24)
+            Dim warn_icon As Bitmap = My.Resources.Res_SignalIcons.Warning_24x24
+            GH_GraphicsUtil.RenderIcon(graphics, rec, warn_icon)
+            warn_icon.Dispose()
             graphics.ResetClip()
           ElseIf (canvas.Viewport.Zoom > 0.5F) Then
 
