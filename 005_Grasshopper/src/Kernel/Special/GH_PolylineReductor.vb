@@ -145,11 +145,13 @@ Namespace Grasshopper.Kernel.Special
 
       ' For example, a length of 100 gives 20 points, and the parameter step is the domain length
       ' / 20.
-      Dim fc_pointcount As Integer = Convert.ToInt32(fc_length / 5.0)
+      Dim fc_pointcount As Integer = Math.Max(1, Convert.ToInt32(fc_length / 5.0))
       Dim fc_pointpar As Double = fit_curve.Domain.Length / fc_pointcount
 
       Dim idxPts As New OpenNURBS.OnPolyline
-      For t As Double = fit_curve.Domain.Min To fit_curve.Domain.Max Step fc_pointpar
+      For i As Integer = 0 To fc_pointcount
+        Dim t As Double = fit_curve.Domain.Min + i * fc_pointpar
+        If i = fc_pointcount Then t = fit_curve.Domain.Max
         idxPts.Append(fit_curve.PointAt(t))
       Next
 
