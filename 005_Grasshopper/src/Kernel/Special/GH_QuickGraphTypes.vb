@@ -64,7 +64,7 @@ Namespace Grasshopper.Kernel.Special
 
       ' Seeding from the first sample means a leading gap puts a dot on the first valid sample,
       ' while a valid first sample gets none.
-      Dim last_value_was_invalid As Boolean = Double.IsNaN(samples(0))
+      Dim last_value_was_invalid As Boolean = samples.Length > 0 AndAlso Double.IsNaN(samples(0))
       For i As Integer = 0 To count
         Dim value_is_invalid As Boolean = Double.IsNaN(samples(i))
 
