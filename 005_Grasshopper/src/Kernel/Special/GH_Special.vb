@@ -482,6 +482,7 @@ Namespace Grasshopper.Kernel.Special
           Case GH_LegendType.SmoothVertical : LayoutSmoothVertical()
           Case GH_LegendType.SmoothHorizontal : LayoutSmoothHorizontal()
         End Select
+        m_3dClippingBox = Me.Bounds3D.BoundingBox
       End If
     End Sub
     Private Sub LayoutDiscreteVertical()
@@ -535,7 +536,7 @@ Namespace Grasshopper.Kernel.Special
       For i As Integer = 0 To m_tag.Count - 1
         Dim horzbox As Rectangle3d = Me.HorizontalBox(backBox, i, i + 1)
         backMesh.Append(HorizontalQuad(horzbox, m_col(i), m_col(i)))
-        If (i > 0) Then m_3dEdges.Add(New Line(horzbox.Corner(1), horzbox.Corner(2)))
+        If (i > 0) Then m_3dEdges.Add(New Line(horzbox.Corner(0), horzbox.Corner(3)))
       Next
 
       m_3dMeshes.Add(backMesh)
@@ -692,6 +693,7 @@ Namespace Grasshopper.Kernel.Special
 
     Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
+        If Me.Names.Count = 0 OrElse Me.Colours.Count = 0 Then Return BoundingBox.Empty
         EnsureLayout()
         Return m_3dClippingBox
       End Get
