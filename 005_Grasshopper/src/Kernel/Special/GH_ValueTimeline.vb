@@ -192,6 +192,8 @@ Namespace Grasshopper.Kernel.Special
     Public Function CanInsertParameter(side As GH_ParameterSide, index As Integer) As Boolean Implements IGH_VariableParameterComponent.CanInsertParameter
       ' Outputs are never added or removed directly. They follow the inputs.
       If side = GH_ParameterSide.Output Then Return False
+      ' The first input keeps its registered settings, so nothing is inserted in front of it.
+      If index = 0 Then Return False
       Return True
     End Function
 
