@@ -165,7 +165,7 @@ Namespace Grasshopper.Kernel.Special
       ' Nothing in this method trims the recording to Period. Only RemoveOldestItems removes
       ' entries.
       Me.m_recording.Add(O)
-      Me.CreateAttributes()
+      Me.Attributes.ExpireLayout()
 
     End Sub
     ''' <value>Handles the serialisation (saving)</value>
