@@ -234,6 +234,7 @@ Namespace Grasshopper.Kernel.Special
 
         ' Limits widen incrementally here; only RemoveOldestItems recomputes them.
         For i As Integer = 0 To values.Length - 1
+          If Double.IsNaN(values(i)) Then Continue For
           Me.m_min = Math.Min(Me.m_min, values(i))
           Me.m_max = Math.Max(Me.m_max, values(i))
         Next
@@ -268,6 +269,7 @@ Namespace Grasshopper.Kernel.Special
 
         For i As Integer = 0 To Me.m_data.Count - 1
           For j As Integer = 0 To Me.m_data(i).m_data.Length - 1
+            If Double.IsNaN(Me.m_data(i).m_data(j)) Then Continue For
             Me.m_min = Math.Min(Me.m_min, Me.m_data(i).m_data(j))
             Me.m_max = Math.Max(Me.m_max, Me.m_data(i).m_data(j))
           Next
