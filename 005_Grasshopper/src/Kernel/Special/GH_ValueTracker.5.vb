@@ -285,8 +285,9 @@ Namespace Grasshopper.Kernel.Special
 
         Dim i As Integer
         ' Limits only widen as rows are added. Math.Min and Math.Max return NaN when either
-        ' argument is NaN, so a NaN sample makes the cached limits NaN until its row is trimmed.
+        ' argument is NaN, so NaN samples are left out of the cached limits.
         For i = 0 To values.Length - 1
+          If (Double.IsNaN(values(i))) Then Continue For
           m_min = Math.Min(m_min, values(i))
           m_max = Math.Max(m_max, values(i))
         Next
@@ -331,6 +332,7 @@ Namespace Grasshopper.Kernel.Special
         For i = 0 To Me.m_data.Count - 1
           Dim j As Integer
           For j = 0 To Me.m_data.Item(i).m_data.Length - 1
+            If (Double.IsNaN(m_data(i).m_data(j))) Then Continue For
             m_min = Math.Min(m_min, m_data(i).m_data(j))
             m_max = Math.Max(m_max, m_data(i).m_data(j))
           Next
