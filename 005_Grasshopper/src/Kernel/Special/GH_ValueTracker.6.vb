@@ -203,6 +203,7 @@ Namespace Grasshopper.Kernel.Special
         ' Adding only widens the limits, so an incremental update is enough here. Removal needs a
         ' full recount.
         For i As Integer = 0 To values.Length - 1
+          If Double.IsNaN(values(i)) Then Continue For
           m_min = Math.Min(m_min, values(i))
           m_max = Math.Max(m_max, values(i))
         Next
@@ -230,6 +231,7 @@ Namespace Grasshopper.Kernel.Special
         m_max = Double.MinValue
         For i As Integer = 0 To m_data.Count - 1
           For j As Integer = 0 To m_data(i).m_data.Length - 1
+            If Double.IsNaN(m_data(i).m_data(j)) Then Continue For
             m_min = Math.Min(m_min, m_data(i).m_data(j))
             m_max = Math.Max(m_max, m_data(i).m_data(j))
           Next
