@@ -355,6 +355,7 @@ Namespace Grasshopper.Kernel.Special
       Dim m As New Matrix
       m.RotateAt(CSng(angle), Me.Center)
       path.Transform(m)
+      m.Dispose()
       Return path
     End Function
     ''' <summary>
@@ -371,6 +372,7 @@ Namespace Grasshopper.Kernel.Special
       Dim m As New Matrix
       m.RotateAt(CSng(angle), Me.Center)
       m.TransformPoints(points)
+      m.Dispose()
 
       Dim x As Single = points(0).X
       Dim y As Single = points(0).Y
