@@ -438,6 +438,7 @@ Environment.NewLine &
 
         ExpireSolution(True)
       End If
+      dlg.Dispose()
 
     End Sub
 
