@@ -790,18 +790,19 @@ Namespace Grasshopper.Kernel.Types
     End Sub
 
     ''' <summary>
-    ''' Swaps the two bounds by addition and subtraction instead of using a temporary. For example,
-    ''' u0=2, u1=5 becomes u0=7, u1=2, then u0=5.
+    ''' Swaps the two bounds through a temporary. For example,
+    ''' u0=2, u1=5 becomes u0=5, u1=2.
     ''' </summary>
     Public Sub Reverse(ByVal dir As Integer)
+      Dim tmp As Double
       If (dir = 0) Then
-        m_u0 = m_u0 + m_u1
-        m_u1 = m_u0 - m_u1
-        m_u0 = m_u0 - m_u1
+        tmp = m_u0
+        m_u0 = m_u1
+        m_u1 = tmp
       ElseIf (dir = 1) Then
-        m_v0 = m_v0 + m_v1
-        m_v1 = m_v0 - m_v1
-        m_v0 = m_v0 - m_v1
+        tmp = m_v0
+        m_v0 = m_v1
+        m_v1 = tmp
       Else
         Dim id As Guid = New Guid("{ED2A399B-BAF4-4e3b-B7BE-9D45F1FB7DAC}")
         ASSERT_Util.ASSERT(id, "Invalid direction specifier: " & dir)
