@@ -43,9 +43,11 @@ Namespace Grasshopper.Kernel.Types
             Dim oz_plane As Integer = Convert.ToInt32(plane.origin.z)
             If Math.Abs(plane.origin.x - ox_plane) < 0.0000000001 Then
                 plane.origin.x = ox_plane
-            ElseIf Math.Abs(plane.origin.y - oy_plane) < 0.0000000001 Then
+            End If
+            If Math.Abs(plane.origin.y - oy_plane) < 0.0000000001 Then
                 plane.origin.y = oy_plane
-            ElseIf Math.Abs(plane.origin.z - oz_plane) < 0.0000000001 Then
+            End If
+            If Math.Abs(plane.origin.z - oz_plane) < 0.0000000001 Then
                 plane.origin.z = oz_plane
             End If
 
