@@ -84,7 +84,7 @@ Namespace Grasshopper.Kernel.Types
         Dim count As Integer
         Dim transfom As Transform
         If start.IsPlanar() Then
-          Dim tmp As Vector3d = start.PointAtStart - start.PointAt(udom.Mid)
+          Dim tmp As Vector3d = start.PointAtStart - start.PointAt(vdom.Mid)
           ' Only the chord from the curve start to one interior point is checked against the start
           ' cap normal. This picks the parameter direction that runs parallel to the caps.
           If tmp.IsPerpendicularTo(startFace.Plane.Normal) Then
@@ -93,7 +93,7 @@ Namespace Grasshopper.Kernel.Types
           End If
         End If
         If [end].IsPlanar() Then
-          Dim tmp As Vector3d = [end].PointAtStart - [end].PointAt(vdom.Mid)
+          Dim tmp As Vector3d = [end].PointAtStart - [end].PointAt(udom.Mid)
           If tmp.IsPerpendicularTo(startFace.Plane.Normal) Then
             direction = 1
           End If
