@@ -293,6 +293,7 @@ Namespace Grasshopper.Kernel.Types
       ' The value is modified in place. Once transformed, it is no longer tied to a document
       ' object.
       Me.ReferenceID = Guid.Empty
+      ClearCaches()
       Return Me
     End Function
     Public Overrides Function Morph(ByVal xmorph As SpaceMorph) As IGH_GeometricGoo
