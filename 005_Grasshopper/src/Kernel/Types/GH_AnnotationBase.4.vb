@@ -556,11 +556,11 @@ Namespace Grasshopper.Kernel.Types
             Case DimensionStyle.Field.LeaderTextVerticalAlignment
               target.LeaderTextVerticalAlignment = source.LeaderTextVerticalAlignment
             Case DimensionStyle.Field.LeaderContentAngleStyle
-              target.DimTextAngleType = source.DimTextAngleType
+              target.LeaderContentAngleType = source.LeaderContentAngleType
             Case DimensionStyle.Field.LeaderCurveType
               target.LeaderCurveType = source.LeaderCurveType
             Case DimensionStyle.Field.LeaderContentAngle
-              target.DimTextAngleType = source.DimTextAngleType
+              target.LeaderContentAngle = source.LeaderContentAngle
             Case DimensionStyle.Field.LeaderHasLanding
               target.LeaderHasLanding = source.LeaderHasLanding
             Case DimensionStyle.Field.LeaderLandingLength
@@ -661,7 +661,7 @@ Namespace Grasshopper.Kernel.Types
       ' Overrides are applied only when the annotation has some and its own style id differs from
       ' the style given to the copy.
       If m_value.HasPropertyOverrides AndAlso m_value.DimensionStyleId <> style.Id Then
-        ret.SetOverrideDimStyle(CopyDimensionStyleFields(m_value.DimensionStyle, New DimensionStyle(), Function(ByVal field) Not m_value.IsPropertyOverridden(field)))
+        ret.SetOverrideDimStyle(CopyDimensionStyleFields(m_value.DimensionStyle, New DimensionStyle(), Function(ByVal field) m_value.IsPropertyOverridden(field)))
       End If
 
       Return ret
