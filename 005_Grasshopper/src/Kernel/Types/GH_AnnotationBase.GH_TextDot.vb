@@ -159,7 +159,7 @@ Partial Public Class GH_TextDot
 
   Public Function BakeGeometry(ByVal doc As Rhino.RhinoDoc, ByVal att As ObjectAttributes, ByRef obj_guid As Guid) As Boolean Implements IGH_BakeAwareData.BakeGeometry
     obj_guid = doc.Objects.AddTextDot(m_value, att)
-    Return True
+    Return obj_guid <> Guid.Empty
   End Function
 
 #End Region
@@ -254,6 +254,9 @@ Partial Public Class GH_TextDot
   Public Overrides Function Morph(xmorph As SpaceMorph) As IGH_GeometricGoo
     ' Only the anchor point is morphed. Text, height and font are carried over unchanged from the
     ' duplicate.
+    If Not (IsValid) Then
+      Return Nothing
+    End If
     Dim xdot As GH_TextDot = DuplicateGeometry()
     xdot.Value.Point = xmorph.MorphPoint(xdot.Value.Point)
     Return xdot
