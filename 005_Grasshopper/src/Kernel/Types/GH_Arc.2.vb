@@ -61,9 +61,9 @@ Partial Public Class GH_Arc
   ''' <param name="xform">Transformation to apply to arc before evaluating bounding box.</param>
   ''' <returns>A BoundingBox object.</returns>
   Public Overrides Function GetBoundingBox(ByVal xform As Transform) As BoundingBox
-    ' Unlike TextDot, an invalid arc throws here, so Boundingbox and ClippingBox also throw for
+    ' An invalid arc yields an empty box here, so Boundingbox and ClippingBox are also empty for
     ' it.
-    If Not IsValid Then Throw New InvalidOperationException("Arc is invalid")
+    If Not IsValid Then Return BoundingBox.Empty
 
     ' The box is measured on the NURBS form so that the transform is applied to the curve before
     ' measuring.
