@@ -80,7 +80,7 @@ Namespace Grasshopper.Kernel.Types
     ''' contains a valid Rhino Arc.
     ''' </summary>
     ''' <value></value>
-    Public ReadOnly Property IsValid As Boolean
+    Public Overrides ReadOnly Property IsValid As Boolean
       Get
         ' Arc is a structure, so there is always a value to test.
         Return m_value.IsValid
