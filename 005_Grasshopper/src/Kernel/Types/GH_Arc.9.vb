@@ -83,6 +83,7 @@ Namespace Grasshopper.Kernel.Types
         ''' </summary>
         Public Overrides Function GetBoundingBox(ByVal xform As Transform) As BoundingBox
             Dim crv As Curve = m_value.ToNurbsCurve()
+            If crv Is Nothing Then Return BoundingBox.Empty
             Return crv.GetBoundingBox(xform)
         End Function
 
