@@ -100,9 +100,8 @@ Partial Public Class GH_Boolean
     If (other Is Nothing) Then
       Return 0.0
     End If
-    ' This is a signed difference. True against False gives 1, False against True gives -1, and
-    ' equal values give 0.
-    Return If(m_value, 1, 0) - If(other.QC_Bool(), 1, 0)
+    ' This is an absolute difference. Differing values give 1, and equal values give 0.
+    Return System.Math.Abs(If(m_value, 1, 0) - If(other.QC_Bool(), 1, 0))
   End Function
 
   <Browsable(False), EditorBrowsable(EditorBrowsableState.Never)>
