@@ -190,9 +190,11 @@ Namespace Grasshopper.Kernel.Types
       End Property
 
       Public Overrides Function FromString([in] As String) As Boolean
-        ' Boolean.Parse accepts "True" or "False" in any case, with surrounding spaces. Other text
-        ' throws.
-        Value.m_value = Boolean.Parse([in])
+        ' Boolean.TryParse accepts "True" or "False" in any case, with surrounding spaces. Other text
+        ' is rejected.
+        Dim parsed As Boolean
+        If Not Boolean.TryParse([in], parsed) Then Return False
+        Value.m_value = parsed
         Return True
       End Function
 
