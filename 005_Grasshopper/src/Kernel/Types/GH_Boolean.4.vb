@@ -167,8 +167,8 @@ Namespace Grasshopper.Kernel.Types
     <Browsable(False), EditorBrowsable(EditorBrowsableState.Never)>
     Public Function QC_Complex() As Complex Implements IGH_QuickCast.QC_Complex
       If (m_value) Then
-        ' True maps to 1 + 1i, not 1 + 0i. False maps to zero.
-        Return New Complex(1, 1)
+        ' True maps to 1 + 0i. False maps to zero.
+        Return New Complex(1, 0)
       End If
       Return New Complex(0, 0)
     End Function
