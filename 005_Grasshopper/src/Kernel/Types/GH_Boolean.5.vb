@@ -147,9 +147,9 @@ Namespace Grasshopper.Kernel.Types
     End Function
     <Browsable(False), EditorBrowsable(EditorBrowsableState.Never)> _
     Function QC_Complex() As Complex Implements IGH_QuickCast.QC_Complex
-      ' True maps to 1 + 1i, not 1 + 0i.
+      ' True maps to 1 + 0i.
       If (m_value = True) Then
-        Return New Complex(1, 1)
+        Return New Complex(1, 0)
       Else
         Return New Complex(0, 0)
       End If
