@@ -83,13 +83,17 @@ Partial Public Class GH_Box
   ''' <param name="xform">Transform to apply to box before evaluating bounding box.</param>
   ''' <returns>A BoundingBox object.</returns>
   Public Overrides Function GetBoundingBox(ByVal xform As Transform) As BoundingBox
-    ' An invalid box throws rather than returning Empty, so Boundingbox and ClippingBox throw too.
+    ' An invalid or degenerate box returns Empty, so Boundingbox and ClippingBox return Empty too.
     If (Not IsValid) Then
-      Throw New InvalidOperationException("Box is invalid")
+      Return BoundingBox.Empty
     End If
     ' Going through a Brep applies the transform to the actual box geometry. A transformed box is
     ' generally not aligned with the world axes.
-    Return m_value.ToBrep().GetBoundingBox(xform)
+    Dim boxBrep As Rhino.Geometry.Brep = m_value.ToBrep()
+    If (boxBrep Is Nothing) Then
+      Return BoundingBox.Empty
+    End If
+    Return boxBrep.GetBoundingBox(xform)
   End Function
 
   Public Overrides ReadOnly Property TypeDescription() As String
