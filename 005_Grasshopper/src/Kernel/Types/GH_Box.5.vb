@@ -585,6 +585,7 @@ Namespace Grasshopper.Kernel.Types
         Dim pln As Plane = Owner.m_value.Plane
         pln.Origin = point
         Owner.m_value.Plane = pln
+        ClearMesh()
       End Sub
 
       <RefreshProperties( _
@@ -606,6 +607,7 @@ Namespace Grasshopper.Kernel.Types
         Dim pln As Plane = Owner.m_value.Plane
         pln = Grasshopper.Kernel.Utility.GH_PlaneModifier.Set_X(pln, vector)
         Owner.m_value.Plane = pln
+        ClearMesh()
       End Sub
 
       <RefreshProperties( _
@@ -625,6 +627,7 @@ Namespace Grasshopper.Kernel.Types
         Dim pln As Plane = Owner.m_value.Plane
         pln = Grasshopper.Kernel.Utility.GH_PlaneModifier.Set_Y(pln, vector)
         Owner.m_value.Plane = pln
+        ClearMesh()
       End Sub
 
       <RefreshProperties( _
@@ -644,6 +647,7 @@ Namespace Grasshopper.Kernel.Types
         Dim pln As Plane = Owner.m_value.Plane
         pln = Grasshopper.Kernel.Utility.GH_PlaneModifier.Set_Z(pln, vector)
         Owner.m_value.Plane = pln
+        ClearMesh()
       End Sub
 
       <RefreshProperties( _
@@ -665,6 +669,7 @@ Namespace Grasshopper.Kernel.Types
       Private Sub W_Changed(ByVal sender As Grasshopper.Kernel.Utility.GH_Interval_Wrapper, ByVal int As Interval)
         ' The new interval goes straight into the field without passing through the Value setter.
         Me.Owner.m_value.X = int
+        ClearMesh()
       End Sub
 
       <RefreshProperties( _
@@ -684,6 +689,7 @@ Namespace Grasshopper.Kernel.Types
       End Property
       Private Sub D_Changed(ByVal sender As Grasshopper.Kernel.Utility.GH_Interval_Wrapper, ByVal int As Interval)
         Me.Owner.m_value.Y = int
+        ClearMesh()
       End Sub
 
       <RefreshProperties( _
@@ -703,6 +709,14 @@ Namespace Grasshopper.Kernel.Types
       End Property
       Private Sub H_Changed(ByVal sender As Grasshopper.Kernel.Utility.GH_Interval_Wrapper, ByVal int As Interval)
         Me.Owner.m_value.Z = int
+        ClearMesh()
+      End Sub
+      Private Sub ClearMesh()
+        ' Only the preview mesh is dropped; the edited box value is kept.
+        If Owner.m_mesh IsNot Nothing Then
+          Owner.m_mesh.Dispose()
+          Owner.m_mesh = Nothing
+        End If
       End Sub
     End Class
 
