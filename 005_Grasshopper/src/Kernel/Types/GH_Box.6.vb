@@ -508,7 +508,7 @@ Namespace Grasshopper.Kernel.Types
         Return True
       End If
 
-      Dim brepbox As Brep = Rhino.Geometry.Brep.CreateFromBox(bx)
+      Dim brepbox As Brep = New GH_Box(bx).Brep()
       If (brepbox Is Nothing) Then Return False
       obj_guid = doc.Objects.AddBrep(brepbox, att)
       Return True
