@@ -398,7 +398,7 @@ Namespace Grasshopper.Kernel.Types
         obj_guid = doc.Objects.AddLine(m_value.PointAt(0, 0, 0), m_value.PointAt(1, 1, 1), att)
         Return True
       Else
-        Dim brp = Rhino.Geometry.Brep.CreateFromBox(m_value)
+        Dim brp = Me.Brep()
         If brp Is Nothing Then Return False
         obj_guid = doc.Objects.AddBrep(brp, att)
         Return True
@@ -441,6 +441,13 @@ Namespace Grasshopper.Kernel.Types
       Inherits GH_GooProxy(Of GH_Box)
       Public Sub New(ByVal Value As GH_Box)
         MyBase.New(Value)
+      End Sub
+
+      Private Sub DropMesh()
+        If m_owner.m_mesh IsNot Nothing Then
+          m_owner.m_mesh.Dispose()
+          m_owner.m_mesh = Nothing
+        End If
       End Sub
 
       <RefreshProperties(RefreshProperties.All), Category("Reference"), DisplayName("Object ID"), Description("Object ID of referenced geometry")> _
@@ -502,6 +509,7 @@ Namespace Grasshopper.Kernel.Types
         Dim p = m_owner.m_value.Plane
         p.Origin = point
         m_owner.m_value.Plane = p
+        DropMesh()
       End Sub
 
       <Category("Geometry"), Description("Box base-plane X-axis"), RefreshProperties(RefreshProperties.All)> _
@@ -518,6 +526,7 @@ Namespace Grasshopper.Kernel.Types
         Dim p = m_owner.m_value.Plane
         p = GH_PlaneModifier.Set_X(p, vector)
         m_owner.m_value.Plane = p
+        DropMesh()
       End Sub
 
       <Category("Geometry"), Description("Box base-plane Y-axis"), RefreshProperties(RefreshProperties.All)> _
@@ -535,6 +544,7 @@ Namespace Grasshopper.Kernel.Types
         Dim p = m_owner.m_value.Plane
         p = GH_PlaneModifier.Set_Y(p, vector)
         m_owner.m_value.Plane = p
+        DropMesh()
       End Sub
 
       <Category("Geometry"), Description("Box base-plane Z-axis"), RefreshProperties(RefreshProperties.All)> _
@@ -552,6 +562,7 @@ Namespace Grasshopper.Kernel.Types
         Dim p = m_owner.m_value.Plane
         p = GH_PlaneModifier.Set_Z(p, vector)
         m_owner.m_value.Plane = p
+        DropMesh()
       End Sub
 
       <Category("Dimensions"), DisplayName("X Size"), Description("Width of the box (dimension in base plane x-direction)"), RefreshProperties(RefreshProperties.All)> _
@@ -569,6 +580,7 @@ Namespace Grasshopper.Kernel.Types
         ' The interval is stored as given, so the base plane stays where it is and the box can sit
         ' off-centre from the origin.
         m_owner.m_value.X = int
+        DropMesh()
       End Sub
       <Category("Dimensions"), DisplayName("Y Size"), Description("Depth of the box (dimension in base plane y-direction)"), RefreshProperties(RefreshProperties.All)> _
       Public ReadOnly Property YSize() As GH_Interval_Wrapper
@@ -583,6 +595,7 @@ Namespace Grasshopper.Kernel.Types
 
       Private Sub D_Changed(ByVal sender As GH_Interval_Wrapper, ByVal int As Interval)
         m_owner.m_value.Y = int
+        DropMesh()
       End Sub
 
       <Category("Dimensions"), DisplayName("Z Size"), Description("Height of the box (dimension in base plane z-direction)"), RefreshProperties(RefreshProperties.All)> _
@@ -598,6 +611,7 @@ Namespace Grasshopper.Kernel.Types
 
       Private Sub H_Changed(ByVal sender As GH_Interval_Wrapper, ByVal int As Interval)
         m_owner.m_value.Z = int
+        DropMesh()
       End Sub
     End Class
 
