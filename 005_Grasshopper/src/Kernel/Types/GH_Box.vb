@@ -583,6 +583,13 @@ Namespace Grasshopper.Kernel.Types
         Dim plane As Plane = Owner.m_value.Plane
         plane.Origin = point
         Owner.m_value.Plane = plane
+        DropMesh()
+      End Sub
+      Private Sub DropMesh()
+        If (Owner.m_mesh IsNot Nothing) Then
+          Owner.m_mesh.Dispose()
+          Owner.m_mesh = Nothing
+        End If
       End Sub
 
       <Category("Geometry")> _
@@ -599,6 +606,7 @@ Namespace Grasshopper.Kernel.Types
         Dim plane As Plane = Owner.m_value.Plane
         plane = GH_PlaneModifier.Set_X(plane, vector)
         Owner.m_value.Plane = plane
+        DropMesh()
       End Sub
 
       <Category("Geometry")> _
@@ -615,6 +623,7 @@ Namespace Grasshopper.Kernel.Types
         Dim plane As Plane = Owner.m_value.Plane
         plane = GH_PlaneModifier.Set_Y(plane, vector)
         Owner.m_value.Plane = plane
+        DropMesh()
       End Sub
 
       <Category("Geometry")> _
@@ -631,6 +640,7 @@ Namespace Grasshopper.Kernel.Types
         Dim plane As Plane = Owner.m_value.Plane
         plane = GH_PlaneModifier.Set_Z(plane, vector)
         Owner.m_value.Plane = plane
+        DropMesh()
       End Sub
 
       <Category("Dimensions")> _
@@ -646,6 +656,7 @@ Namespace Grasshopper.Kernel.Types
       End Property
       Private Sub W_Changed(ByVal sender As GH_Interval_Wrapper, ByVal int As Interval)
         Owner.m_value.X = int
+        DropMesh()
       End Sub
 
       <Category("Dimensions")> _
@@ -661,6 +672,7 @@ Namespace Grasshopper.Kernel.Types
       End Property
       Private Sub D_Changed(ByVal sender As GH_Interval_Wrapper, ByVal int As Interval)
         Owner.m_value.Y = int
+        DropMesh()
       End Sub
 
       <Category("Dimensions")> _
@@ -676,6 +688,7 @@ Namespace Grasshopper.Kernel.Types
       End Property
       Private Sub H_Changed(ByVal sender As GH_Interval_Wrapper, ByVal int As Interval)
         Owner.m_value.Z = int
+        DropMesh()
       End Sub
       #End Region
     End Class
