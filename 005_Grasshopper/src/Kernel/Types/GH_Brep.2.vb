@@ -240,6 +240,9 @@ Partial Public Class GH_Brep
     Return New GH_Brep(newBrep)
   End Function
   Public Overrides Function Morph(xmorph As Rhino.Geometry.SpaceMorph) As IGH_GeometricGoo
+    If (Not IsValid) Then
+      Return Nothing
+    End If
     ' The morph is applied to the value of a duplicate wrapper, not to m_value.
     Dim xBrep As Rhino.Geometry.Brep = DuplicateBrep().Value
     xmorph.Morph(xBrep)
@@ -325,8 +328,11 @@ Partial Public Class GH_Brep
 #Region "Drawing methods"
 
   Public Function BakeGeometry(ByVal doc As Rhino.RhinoDoc, ByVal att As Rhino.DocObjects.ObjectAttributes, ByRef obj_guid As System.Guid) As Boolean Implements IGH_BakeAwareData.BakeGeometry
+    If (m_value Is Nothing) Then
+      Return False
+    End If
     obj_guid = doc.Objects.AddBrep(m_value, att)
-    Return True
+    Return obj_guid <> Guid.Empty
   End Function
 
   Public ReadOnly Property ClippingBox As BoundingBox Implements IGH_PreviewData.ClippingBox
