@@ -503,7 +503,7 @@ Namespace Grasshopper.Kernel.Types
           Dim g As GH_Brep = Grasshopper.Getters.GH_BrepGetter.GetBrep()
           If g IsNot Nothing Then
             Owner.m_value = g.m_value
-            Owner.m_ref_id = g.m_ref_id
+            Owner.ReferenceID = g.m_ref_id
             Owner.LoadGeometry()
           End If
         Finally
@@ -584,6 +584,9 @@ Namespace Grasshopper.Kernel.Types
           End If
 
           Dim AMP As Rhino.Geometry.AreaMassProperties = AreaMassProperties.Compute(Owner.Value)
+          If AMP Is Nothing Then
+            Return "none"
+          End If
           ' The magnitude is reported, formatted to three decimals, for example 12.3456 becomes
           ' "12.346" followed by the unit symbol and ².
           Return String.Format("{0:0.000} {1}²", Math.Abs(AMP.Area), GH_Format.RhinoUnitSymbol())
@@ -604,6 +607,9 @@ Namespace Grasshopper.Kernel.Types
           End If
 
           Dim VMP As VolumeMassProperties = VolumeMassProperties.Compute(Owner.Value)
+          If VMP Is Nothing Then
+            Return "none"
+          End If
           Return String.Format("{0:0.000} {1}³", VMP.Volume, GH_Format.RhinoUnitSymbol())
         End Get
       End Property
