@@ -464,8 +464,8 @@ Namespace Grasshopper.Kernel.Types
           Instances.DocumentEditorFadeOut()
           Dim b As GH_Brep = Getters.GH_BrepGetter.GetBrep()
           If b IsNot Nothing Then
-            MyBase.Owner.m_value = b.m_value
-            MyBase.Owner.m_ref_id = b.m_ref_id
+            MyBase.Owner.Value = b.m_value
+            MyBase.Owner.ReferenceID = b.m_ref_id
             ' After copying the picked value and id, loading resolves the reference against the
             ' document.
             MyBase.Owner.LoadGeometry()
