@@ -201,7 +201,8 @@ Namespace Grasshopper.Kernel.Types
       End If
       If (GetTypeId(GetType(T)).Equals(GetTypeId(GetType(GH_Surface)))) Then
         Dim s_srf As BrepFace
-        ' Only the first face becomes the surface and any other faces are dropped.
+        ' Only a Brep with exactly one face becomes a surface.
+        If m_value.Faces.Count <> 1 Then Return False
         s_srf = m_value.Faces.Item(0)
         Dim srf As New GH_Surface(s_srf)
         target = CType(CObj(srf), T)
@@ -263,7 +264,7 @@ Namespace Grasshopper.Kernel.Types
 
       args.Pipeline.DrawBrepWires(m_value, args.Color, args.Thickness)
       ' Below the minimum opacity only the wires are drawn.
-      If (disp.Opacity < GH_Viewport.min_curve_occlusion_opacity) Then Return
+      If disp Is Nothing OrElse (disp.Opacity < GH_Viewport.min_curve_occlusion_opacity) Then Return
       If m_value.SolidOrientation < 0 Then
         args.Pipeline.DrawBrepShaded(m_value, disp)
       Else
@@ -338,6 +339,7 @@ Namespace Grasshopper.Kernel.Types
       <Category("Topology")> _
       Public ReadOnly Property FaceCount() As Integer
         Get
+          If Owner.Value Is Nothing Then Return 0
           Return Owner.Value.Faces.Count
         End Get
       End Property
@@ -345,6 +347,7 @@ Namespace Grasshopper.Kernel.Types
       <Category("Topology")> _
       Public ReadOnly Property EdgeCount() As Integer
         Get
+          If Owner.Value Is Nothing Then Return 0
           Return Owner.Value.Edges.Count
         End Get
       End Property
@@ -352,6 +355,7 @@ Namespace Grasshopper.Kernel.Types
       <Category("Topology")> _
       Public ReadOnly Property VertexCount() As Integer
         Get
+          If Owner.Value Is Nothing Then Return 0
           Return Owner.Value.Vertices.Count
         End Get
       End Property
@@ -359,6 +363,7 @@ Namespace Grasshopper.Kernel.Types
       <Category("Topology")> _
       Public ReadOnly Property LoopCount() As Integer
         Get
+          If Owner.Value Is Nothing Then Return 0
           Return Owner.Value.Loops.Count
         End Get
       End Property
@@ -366,6 +371,7 @@ Namespace Grasshopper.Kernel.Types
       <Category("Topology")> _
       Public ReadOnly Property Solid() As Boolean
         Get
+          If Owner.Value Is Nothing Then Return False
           Return Owner.Value.IsSolid
         End Get
       End Property
@@ -373,6 +379,7 @@ Namespace Grasshopper.Kernel.Types
       <Category("Topology")> _
       Public ReadOnly Property Manifold() As Boolean
         Get
+          If Owner.Value Is Nothing Then Return False
           Return Owner.Value.IsManifold
         End Get
       End Property
@@ -381,6 +388,7 @@ Namespace Grasshopper.Kernel.Types
       <Category("Geometry")> _
       Public ReadOnly Property Area() As String
         Get
+          If Owner.Value Is Nothing Then Return String.Empty
           Dim amp As AreaMassProperties
           amp = AreaMassProperties.Compute(Owner.Value)
 
@@ -393,6 +401,7 @@ Namespace Grasshopper.Kernel.Types
       <Category("Geometry")> _
       Public ReadOnly Property Volume() As String
         Get
+          If Owner.Value Is Nothing Then Return String.Empty
           Dim vmp As VolumeMassProperties
           vmp = VolumeMassProperties.Compute(Owner.Value)
 
