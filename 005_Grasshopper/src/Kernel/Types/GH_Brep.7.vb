@@ -595,7 +595,7 @@ Namespace Grasshopper.Kernel.Types
             End If
             If (Me.m_wires Is Nothing) Then Return
             For Each crv As Curve In Me.m_wires
-                pl.DrawCurve(crv, color, 1)
+                pl.DrawCurve(crv, color, thickness)
             Next crv
         End Sub
 
