@@ -116,9 +116,15 @@ Namespace Grasshopper.Kernel.Types
             End Get
             Set(ByVal value As Brep)
                 MyBase.Value = value
-                ' The cached mesh and wires belong to the previous Brep. They are reset so the
-                ' next draw rebuilds them from the new value.
+                ' The cached mesh and wires belong to the previous Brep. They are disposed and reset
+                ' so the next draw rebuilds them from the new value.
+                If (m_mesh IsNot Nothing) Then m_mesh.Dispose()
                 m_mesh = Nothing
+                If (m_wires IsNot Nothing) Then
+                    For Each crv As Rhino.Geometry.Curve In m_wires
+                        crv.Dispose()
+                    Next
+                End If
                 m_wires = Nothing
             End Set
         End Property
@@ -345,7 +351,7 @@ Namespace Grasshopper.Kernel.Types
             If (m_wires Is Nothing) Then Return
 
             For Each crv As Rhino.Geometry.Curve In m_wires
-                pl.DrawCurve(crv, color, 1)
+                pl.DrawCurve(crv, color, thickness)
             Next
         End Sub
 #End Region
