@@ -20,6 +20,7 @@ Namespace Grasshopper.Kernel.Types
 
     Private m_wires As Curve()
     Private m_meshes As Mesh()
+    Private m_meshes_owned As Boolean = False
 
 #End Region
 
@@ -416,6 +417,7 @@ Namespace Grasshopper.Kernel.Types
         ' Starting from an empty array caches a failed attempt as well, so later draws return
         ' False without retrying until the caches are cleared. Null parameters leave it empty.
         m_meshes = Array.Empty(Of Mesh)
+        m_meshes_owned = False
         If (parameters IsNot Nothing) Then
           ' Referenced geometry reuses the document object's own meshes, creating them only when
           ' the object has none for these parameters.
@@ -424,12 +426,9 @@ Namespace Grasshopper.Kernel.Types
               ' Reading directly off an object - the whole object.
               Dim rhObject As Rhino.DocObjects.RhinoObject = objRef.Object()
               If rhObject IsNot Nothing Then
-                If rhObject.MeshCount(meshType, parameters) = 0 Then
-                  If rhObject.CreateMeshes(meshType, parameters, False) = 0 Then
-                    Return False
-                  End If
+                If rhObject.MeshCount(meshType, parameters) > 0 OrElse rhObject.CreateMeshes(meshType, parameters, False) > 0 Then
+                  m_meshes = rhObject.GetMeshes(meshType)
                 End If
-                m_meshes = rhObject.GetMeshes(meshType)
               End If
             End Using
           End If
@@ -438,6 +437,7 @@ Namespace Grasshopper.Kernel.Types
           ' found.
           If m_meshes.Length = 0 Then
             m_meshes = If(Mesh.CreateFromBrep(m_value, parameters), Array.Empty(Of Mesh))
+            m_meshes_owned = True
           End If
 
           'Collapse m_meshes to 1 mesh
@@ -445,6 +445,7 @@ Namespace Grasshopper.Kernel.Types
             Dim mesh As New Mesh()
             mesh.Append(m_meshes)
             m_meshes = {mesh}
+            m_meshes_owned = True
           End If
         End If
       End If
@@ -512,15 +513,16 @@ Namespace Grasshopper.Kernel.Types
     End Sub
 
     Public Sub DestroyPreviewMeshes() Implements IGH_PreviewMeshData.DestroyPreviewMeshes
-      ' Meshes of referenced geometry may come straight from the document object, so they are
-      ' released here but not disposed.
-      If (m_meshes IsNot Nothing AndAlso Not Me.IsReferencedGeometry) Then
+      ' Meshes of referenced geometry may come straight from the document object, so those are
+      ' released here but not disposed; meshes built here are disposed.
+      If (m_meshes IsNot Nothing AndAlso (Not Me.IsReferencedGeometry OrElse m_meshes_owned)) Then
         For Each mesh As Mesh In m_meshes
           mesh.Dispose()
         Next
 
       End If
       m_meshes = Nothing
+      m_meshes_owned = False
     End Sub
 #End Region
 #Region "IGH_RenderAwareData Members"
@@ -548,7 +550,7 @@ Namespace Grasshopper.Kernel.Types
           Dim val As GH_Brep = Grasshopper.Getters.GH_BrepGetter.GetBrep()
           If val IsNot Nothing Then
             Owner.m_value = val.m_value
-            Owner.m_ref_id = val.m_ref_id
+            Owner.ReferenceID = val.m_ref_id
             ' m_objref is not set by the pick, so this loads through the base implementation using
             ' the copied id.
             Owner.LoadGeometry()
@@ -639,6 +641,7 @@ Namespace Grasshopper.Kernel.Types
           If Owner.Value Is Nothing Then Return "none"
 
           Dim amp As AreaMassProperties = AreaMassProperties.Compute(Owner.Value)
+          If amp Is Nothing Then Return "none"
 
           ' The area is shown without its sign and rounded to three decimals, so 12.3456 becomes
           ' "12.346" followed by the unit symbol and ².
@@ -656,6 +659,7 @@ Namespace Grasshopper.Kernel.Types
           If Owner.Value.IsManifold = False Then Return "Non-manifold B-Rep"
 
           Dim vmp As VolumeMassProperties = VolumeMassProperties.Compute(Owner.Value)
+          If vmp Is Nothing Then Return "none"
 
           Return String.Format("{0:0.000} {1}", vmp.Volume, GH_Format.RhinoUnitSymbol & "³")
         End Get
