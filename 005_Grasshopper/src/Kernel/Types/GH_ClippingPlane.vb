@@ -437,6 +437,7 @@ Namespace Grasshopper.Kernel.Types
 
       ' Unlike baking, the style id is set on a copy, so the wrapped surface is not changed by
       ' pushing.
+      If m_value Is Nothing Then Return False
       geometry = m_value.Duplicate()
       Dim clippingPlane = DirectCast(geometry, ClippingPlaneSurface)
       clippingPlane.DimensionStyleId = Rhinoceros.Annotations.ModelAnnotationStyle.PushReference(context, m_annotationStyle).Id
