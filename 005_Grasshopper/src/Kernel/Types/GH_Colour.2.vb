@@ -274,13 +274,10 @@ Partial Public Class GH_Colour
     Return True
   End Function
   Private Function GetTypeIcon(size As Size) As Bitmap Implements IGH_ItemDescription.GetTypeIcon
-    ' The icon is 2 pixels per UI scale unit, e.g. scale 1.5 gives 3 px. CInt rounds halves to
-    ' even, so scale 1.25 gives 2.5 and then 2 px.
-    Dim iconSize As Single = 2 * CSng(GH_GraphicsUtil.UiScale)
+    ' The icon bitmap takes the requested width and height.
+    Dim iconRect As New RectangleF(0, 0, size.Width, size.Height)
 
-    Dim iconRect As New RectangleF(0, 0, iconSize, iconSize)
-
-    Dim icon As New Bitmap(CInt(iconSize), CInt(iconSize))
+    Dim icon As New Bitmap(size.Width, size.Height)
 
     Using grx As Graphics = Graphics.FromImage(icon)
       ' Passing 255 draws the icon opaque whatever the colour's own alpha is.
