@@ -114,7 +114,7 @@ Namespace Grasshopper.Kernel.Types
     End Function
 
     <EditorBrowsable(EditorBrowsableState.Never)> <Browsable(False)> Function QC_Bool() As Boolean Implements IGH_QuickCast.QC_Bool
-      Return m_value <> Color.Black
+      Return m_value.ToArgb <> Color.Black.ToArgb
     End Function
     <EditorBrowsable(EditorBrowsableState.Never)> <Browsable(False)> Function QC_Complex() As Grasshopper.Kernel.Types.Complex Implements IGH_QuickCast.QC_Complex
       Throw New InvalidCastException("GH_Colour不能转换为Grasshopper.Kernel.Types.Complex")
