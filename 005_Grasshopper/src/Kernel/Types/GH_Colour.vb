@@ -126,8 +126,8 @@ Namespace Grasshopper.Kernel.Types
     End Function
     <EditorBrowsable(EditorBrowsableState.Never), Browsable(False)>
     Public Function QC_Bool() As Boolean Implements IGH_QuickCast.QC_Bool
-      ' Color equality also compares known-colour identity and name, not only the ARGB value.
-      Return m_value <> Color.Black
+      ' Color equality also compares known-colour identity and name, so the ARGB values are compared instead.
+      Return m_value.ToArgb() <> Color.Black.ToArgb()
     End Function
     <EditorBrowsable(EditorBrowsableState.Never), Browsable(False)>
     Public Function QC_Complex() As Complex Implements IGH_QuickCast.QC_Complex
