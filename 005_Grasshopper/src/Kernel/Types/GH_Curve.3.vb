@@ -209,7 +209,7 @@ Namespace Grasshopper.Kernel.Types
                     If (TypeOf obj.Geometry Is Brep) Then
                         Dim cb As Brep = CType(obj.Geometry, Brep)
                         If (m_ref_edge >= cb.Edges.Count) Then Exit Select
-                        Me.Value = cb.Edges(m_ref_edge).DuplicateCurve()
+                        m_value = cb.Edges(m_ref_edge).DuplicateCurve()
                         Return (Value IsNot Nothing)
                     End If
             End Select
