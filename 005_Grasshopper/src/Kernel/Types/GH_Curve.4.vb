@@ -279,8 +279,8 @@ Namespace Grasshopper.Kernel.Types
           If TypeOf RO.Geometry Is Brep Then
             Dim edgeBrep As Brep = DirectCast(RO.Geometry, Brep)
             If (m_ref_edge >= edgeBrep.Edges.Count) Then Return False
-            Me.Value = edgeBrep.Edges(m_ref_edge).DuplicateCurve
-            Return (Not Me.Value Is Nothing)
+            m_value = edgeBrep.Edges(m_ref_edge).DuplicateCurve
+            Return (Not m_value Is Nothing)
           End If
       End Select
       Return False
