@@ -150,6 +150,7 @@ Namespace Grasshopper.Kernel.Types
             Set(value As Integer)
                 ' Values below -1 are clamped, so -5 becomes -1 (no edge).
                 Me.m_edge_index = Math.Max(value, (-1))
+                Me.ClearCaches()
             End Set
         End Property
 
