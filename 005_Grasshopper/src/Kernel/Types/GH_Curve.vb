@@ -117,7 +117,7 @@ Namespace Grasshopper.Kernel.Types
 
       Select Case objRef.GeometryComponentIndex.ComponentIndexType
         Case ComponentIndexType.InvalidType
-          m_value = TryCast(rhObject.Geometry, Rhino.Geometry.Curve).DuplicateCurve
+          m_value = TryCast(rhObject.Geometry, Rhino.Geometry.Curve)?.DuplicateCurve()
           Exit Select
         Case ComponentIndexType.BrepEdge
           ' The edge comes from a duplicate of the brep, so later Transform or Morph calls change
