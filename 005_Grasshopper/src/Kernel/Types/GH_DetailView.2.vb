@@ -69,6 +69,7 @@ Public Class GH_DetailView
   ''' </summary>
   ''' <returns>A Detail View if any exists, Nothing otherwise.</returns>
   Public Function DuplicateDetailView() As GH_DetailView
+    If m_value Is Nothing Then Return Nothing
     Return CType(Duplicate(), GH_DetailView)
   End Function
   ''' <summary>
@@ -76,7 +77,7 @@ Public Class GH_DetailView
   ''' </summary>
   Public Overrides ReadOnly Property IsValid() As Boolean
     Get
-      Return m_value.IsValid
+      Return m_value IsNot Nothing AndAlso m_value.IsValid
     End Get
   End Property
   Public Overrides ReadOnly Property IsValidWhyNot As String
