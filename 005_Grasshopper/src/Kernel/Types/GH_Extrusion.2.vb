@@ -446,7 +446,7 @@ Namespace Grasshopper.Kernel.Types
           Dim xt As GH_Extrusion = Grasshopper.Getters.GH_ExtrusionGetter.GetExtrusion()
           If xt IsNot Nothing Then
             Owner.m_value = xt.m_value
-            Owner.m_ref_id = xt.m_ref_id
+            Owner.ReferenceID = xt.m_ref_id
             ' For referenced geometry, this drops the picked value and reloads it from the
             ' document.
             Owner.LoadGeometry()
