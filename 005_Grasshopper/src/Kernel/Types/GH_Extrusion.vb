@@ -658,10 +658,10 @@ Namespace Grasshopper.Kernel.Types
           Instances.DocumentEditorFadeOut()
           Dim EG As GH_Extrusion = GH_ExtrusionGetter.GetExtrusion()
           If (EG IsNot Nothing) Then
-            ' Fields are assigned directly, so the ReferenceID setter does not run and any stored
-            ' ObjRef is kept for LoadGeometry.
+            ' The id is assigned through the ReferenceID setter, so a stored ObjRef is kept for
+            ' LoadGeometry only while it still names the same object.
             Owner.m_value = EG.m_value
-            Owner.m_ref_id = EG.m_ref_id
+            Owner.ReferenceID = EG.m_ref_id
             Owner.LoadGeometry()
           End If
         Finally
@@ -734,6 +734,7 @@ Namespace Grasshopper.Kernel.Types
         Get
           If Owner.Value Is Nothing Then Return "none"
           Dim mp = AreaMassProperties.Compute(Owner.Value.ToBrep)
+          If mp Is Nothing Then Return "none"
           ' The absolute value is shown. For example, an area of 12.5 formats as "12.500" followed
           ' by the unit symbol and "²".
           Return String.Format("{0:0.000} {1}²", Math.Abs(mp.Area), GH_Format.RhinoUnitSymbol())
@@ -750,6 +751,7 @@ Namespace Grasshopper.Kernel.Types
           ' meaningful.
           If Not b Then Return "Non-solid Extrusion"
           Dim mp = VolumeMassProperties.Compute(Owner.Value.ToBrep)
+          If mp Is Nothing Then Return "none"
           Return String.Format("{0:0.000} {1}³", mp.Volume, GH_Format.RhinoUnitSymbol())
         End Get
       End Property
