@@ -268,7 +268,7 @@ Namespace Grasshopper.Kernel.Types
       End If
       ' A quarter turn about the plane Z axis turns the radial direction into the tangential one.
       ' The sign of Strength then sets the spin direction.
-      v.Rotate(0.5 * Math.PI, Plane.ZAxis)
+      v.Rotate(-0.5 * Math.PI, Plane.ZAxis)
       v *= s
 
       Return v
