@@ -87,7 +87,7 @@ Namespace Grasshopper.Kernel.Types
         <System.Runtime.CompilerServices.Extension>
         Friend Function IsInternalisable(goo As IGH_Goo) As Boolean
             Dim rg = TryCast(goo, IGH_ReferencedData)
-            If rg IsNot Nothing Then Return IsInternalisable(rg)
+            If rg IsNot Nothing Then Return TypeOf rg Is IGH_InternaliseAwareData
 
             Dim geo = TryCast(goo, IGH_GeometricGoo)
             ' Any geometric goo counts as internalisable, whether or not it is referenced.
