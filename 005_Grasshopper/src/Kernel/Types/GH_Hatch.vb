@@ -380,6 +380,7 @@ Namespace Grasshopper.Kernel.Types
       ' The hatch is edited in place and this same instance is returned. Clearing ReferenceID
       ' detaches it from the document object.
       Me.ReferenceID = System.Guid.Empty
+      Me.ClearCaches()
 
       Return Me
     End Function
@@ -741,7 +742,7 @@ Namespace Grasshopper.Kernel.Types
           Dim obj = Grasshopper.Getters.GH_HatchGetter.GetHatch()
           If obj IsNot Nothing Then
             Me.Owner.m_value = obj.m_value
-            Me.Owner.m_ref_guid = obj.m_ref_guid
+            Me.Owner.ReferenceID = obj.m_ref_guid
             ' LoadGeometry reloads the hatch and its display settings from the document.
             Me.Owner.LoadGeometry()
           End If
@@ -809,6 +810,7 @@ Namespace Grasshopper.Kernel.Types
       ReadOnly Property BasePoint As GH_Point3d_Wrapper
         Get
           ' Edits through the wrapper are written back into the hatch by P_Changed.
+          If Me.Owner.m_value Is Nothing Then Return Nothing
           Return New GH_Point3d_Wrapper(
             Me.Owner.m_value.BasePoint,
             AddressOf P_Changed)
@@ -817,6 +819,7 @@ Namespace Grasshopper.Kernel.Types
 
       Private Sub P_Changed(sender As GH_Point3d_Wrapper, point As Point3d)
         Me.Owner.m_value.BasePoint = point
+        Me.Owner.m_lines = Nothing
       End Sub
     End Class
 
