@@ -721,7 +721,7 @@ Namespace Grasshopper.Kernel.Types
           Dim instanceref = Grasshopper.Getters.GH_InstanceReferenceGetter.GetInstanceReference()
           If (instanceref IsNot Nothing) Then
             Owner.m_value = instanceref.m_value
-            Owner.m_ref_guid = instanceref.m_ref_guid
+            Owner.ReferenceID = instanceref.m_ref_guid
 
             ' Only value and id were copied, so this reload resolves the definition and ObjRef.
             Owner.LoadGeometry()
