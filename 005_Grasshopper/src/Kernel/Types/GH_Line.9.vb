@@ -349,7 +349,7 @@ Namespace Grasshopper.Kernel.Types
 
             <Description("Angle of line in XY plane in degrees"), RefreshProperties(RefreshProperties.All), DisplayName("Angle XY"), Category("Properties")> Public Property XYAngle() As Double
                 Get
-                    Dim r As Double = System.Math.Atan2(m_owner.Tangent().x, m_owner.Tangent().y)
+                    Dim r As Double = System.Math.Atan2(m_owner.Tangent().y, m_owner.Tangent().x)
                     ' The result is rounded to 4 decimals for display in the grid.
                     Return System.Math.Round(180 * (r / System.Math.PI), 4)
                 End Get
