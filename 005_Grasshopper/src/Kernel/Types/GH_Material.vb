@@ -147,6 +147,7 @@ Namespace Grasshopper.Kernel.Types
       End If
       RdkMaterialId = other.RdkMaterialId
       RdkMaterialXml = other.RdkMaterialXml
+      RdkMaterialRmtl = other.RdkMaterialRmtl
     End Sub
     Public Overrides Function Duplicate() As IGH_Goo
       Return Me.DuplicateMaterial
@@ -261,7 +262,7 @@ Namespace Grasshopper.Kernel.Types
       Dim tsSrc As String = Nothing
       If GH_Convert.ToString(source, tsSrc, GH_Conversion.Primary) Then
         ' A Guid in text form is retried as a Guid, so it is never matched as a material name.
-        If Guid.TryParse(tsSrc, guSrc) Then Return CastFrom(guSrc)
+        If Guid.TryParse(tsSrc, guSrc) Then Return String.IsNullOrWhiteSpace(SetFromRdkId(guSrc))
         If String.IsNullOrWhiteSpace(SetFromRdkName(tsSrc)) Then Return True
         If String.IsNullOrWhiteSpace(SetFromRdkXml(tsSrc)) Then Return True
         If String.IsNullOrWhiteSpace(SetFromRmtlFile(tsSrc)) Then Return True
@@ -303,6 +304,7 @@ Namespace Grasshopper.Kernel.Types
                 target = DirectCast(CObj("<no xml>"), Q)
               End If
           End Select
+          Return True
         End If
 
         If GetType(Q).IsAssignableFrom(GetType(GH_String)) Then
@@ -316,6 +318,7 @@ Namespace Grasshopper.Kernel.Types
                 target = DirectCast(CObj(New GH_String("<no xml>")), Q)
               End If
           End Select
+          Return True
         End If
 
         Return False
