@@ -39,7 +39,8 @@ Namespace Grasshopper.Kernel.Types
     End Function
 
     Public Function DuplicateMatrix() As GH_Matrix
-      Return New GH_Matrix(Value)
+      If Value Is Nothing Then Return New GH_Matrix()
+      Return New GH_Matrix(CloneMatrix(Value))
     End Function
 
     ''' <summary>
@@ -147,12 +148,13 @@ Namespace Grasshopper.Kernel.Types
 #Region "quickcast"
     Public ReadOnly Property QC_Type As GH_QuickCastType Implements IGH_QuickCast.QC_Type
       Get
-        ' The matrix is flagged as a number, but QC_Num and QC_Int return 0 for every matrix.
-        Return GH_QuickCastType.type_matrix Or GH_QuickCastType.type_num
+        ' The matrix is flagged only as a matrix; QC_Num and QC_Int return 0 for every matrix.
+        Return GH_QuickCastType.type_matrix
       End Get
     End Property
 
     Public Function QC_Hash() As Integer Implements IGH_QuickCast.QC_Hash
+      If Value Is Nothing Then Return 0
       Return Value.GetHashCode()
     End Function
 
