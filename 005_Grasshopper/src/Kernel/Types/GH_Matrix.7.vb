@@ -194,6 +194,7 @@ Public Class GH_Matrix
   Function QC_Distance(ByVal other As IGH_QuickCast) As Double Implements IGH_QuickCast.QC_Distance
     Select Case (other.QC_Type)
       Case GH_QuickCastType.matrix
+        Return 1.0
 
       Case Else
         Throw New InvalidOperationException("GH_Integer.QC_Distance cannot be called with a parameter of type " + other.GetType.FullName)
