@@ -129,10 +129,10 @@ Namespace Grasshopper.Kernel.Types
       <DefaultValue(0.0)>
       Public Property AngleTolerance() As Double
         Get
-          Return MyCast.Value.RefineAngle
+          Return Rhino.RhinoMath.ToDegrees(MyCast.Value.RefineAngle)
         End Get
         Set(value As Double)
-          MyCast.Value.RefineAngle = value
+          MyCast.Value.RefineAngle = Rhino.RhinoMath.ToRadians(value)
         End Set
       End Property
 
