@@ -261,6 +261,7 @@ Namespace Grasshopper.Kernel.Types
       Public ReadOnly Property Sign As String
         Get
           ' Math.Sign throws ArithmeticException for NaN. It gives -1, 0 or 1 otherwise.
+          If Double.IsNaN(m_value.Value) Then Return m_value.Value.ToString()
           Return (Math.Sign(m_value.Value)).ToString()
         End Get
       End Property
