@@ -47,8 +47,12 @@ Namespace Grasshopper.Kernel.Types
 
     Public Overrides Function CastTo(Of T)(ByRef target As T) As Boolean
       If Value Is Nothing Then Return False
-      ' Only geometric goo is unwrapped. A wrapped value that is already a T is not handed back,
-      ' and the call returns False.
+      ' A wrapped value that is already a T is handed back as is.
+      If TypeOf Value Is T Then
+        target = DirectCast(Value, T)
+        Return True
+      End If
+      ' Otherwise only geometric goo is unwrapped.
       If TypeOf Value Is IGH_GeometricGoo Then
         Dim geo As IGH_GeometricGoo = TryCast(Value, IGH_GeometricGoo)
         Dim rhobj As Object = geo.ScriptVariable()
