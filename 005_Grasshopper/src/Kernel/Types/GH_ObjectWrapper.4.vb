@@ -93,7 +93,7 @@ Namespace Grasshopper.Kernel.Types
       If v IsNot Nothing Then
         Dim _type = v.GetType()
 
-        Dim _method = _type.GetMethod("ShallowDuplicate", BindingFlags.Public)
+        Dim _method = _type.GetMethod("ShallowDuplicate", BindingFlags.Public Or BindingFlags.Instance)
 
         If Not _method Is Nothing AndAlso _method.GetParameters.Length = 0 Then ' 无参 
 
