@@ -133,6 +133,7 @@ Namespace Grasshopper.Kernel.Types
     Public Shadows Sub Translate(vMove As IOn3dVector) Implements IGH_GeometricGoo.Translate
       ' Only the origin moves. The axes keep their direction.
       origin = origin + vMove
+      UpdateEquation()
       ClearCaches()
     End Sub
 
