@@ -245,14 +245,15 @@ Namespace Grasshopper.Kernel.Types
         Return System.Windows.Forms.DialogResult.None
       End If
 
-      Dim dlg As New Grasshopper.GUI.GH_PointCurveParamEditor()
-      dlg.LoadPoint(Me)
+      Using dlg As New Grasshopper.GUI.GH_PointCurveParamEditor()
+        dlg.LoadPoint(Me)
 
-      If (owner Is Nothing) Then
-        Return dlg.ShowDialog()
-      End If
+        If (owner Is Nothing) Then
+          Return dlg.ShowDialog()
+        End If
 
-      Return dlg.ShowDialog(owner)
+        Return dlg.ShowDialog(owner)
+      End Using
     End Function
 
     Public Sub EnsureReferenceData()
@@ -454,8 +455,19 @@ Namespace Grasshopper.Kernel.Types
           Return m_value.IsValid
         Case GH_PointRefType.srf_param
           Dim srf As Rhino.Geometry.Surface = Nothing
-          If Not (GH_Convert.GetSurfaceFromDocument(objRef.Document, objRef.ObjectId, srf)) Then
-            Return False
+          If (Me.m_refdata.m_RefIndex < 0) Then
+            If Not (GH_Convert.GetSurfaceFromDocument(objRef.Document, objRef.ObjectId, srf)) Then
+              Return False
+            End If
+          Else
+            Dim brp As Brep = Nothing
+            If Not (GH_Convert.GetBrepFromDocument(objRef.Document, objRef.ObjectId, brp)) Then
+              Return False
+            End If
+            If (Me.m_refdata.m_RefIndex >= CInt(brp.Faces.Count)) Then
+              Return False
+            End If
+            srf = brp.Faces(Me.m_refdata.m_RefIndex)
           End If
 
           m_value = Me.m_refdata.EvSurface(srf)
