@@ -129,6 +129,7 @@ Namespace Grasshopper.Kernel.Types
         ' Assigning new geometry detaches this goo from any document object, which also releases a
         ' cached object reference.
         ReferenceID = Guid.Empty
+        ClearCaches()
       End Set
     End Property
 
@@ -209,6 +210,7 @@ Namespace Grasshopper.Kernel.Types
       ' The transformed cloud no longer matches the referenced document object, so the reference
       ' is dropped. The cloud is changed in place and Me is returned, not a copy.
       ReferenceID = Guid.Empty
+      ClearCaches()
       Return Me
     End Function
 
@@ -217,6 +219,7 @@ Namespace Grasshopper.Kernel.Types
       MakeDeformable()
       xmorph.Morph(m_value)
       ReferenceID = Guid.Empty
+      ClearCaches()
       Return Me
     End Function
 
@@ -261,7 +264,7 @@ Namespace Grasshopper.Kernel.Types
 
     Public Overrides Function Read(ByVal reader As GH_IReader) As Boolean
       ' Ensure that our local pointer to element is null.
-      m_ref_guid = Guid.Empty
+      ReferenceID = Guid.Empty
       ' Both fields are reset before reading, so a stream without ON_Data leaves Value empty
       ' rather than keeping old geometry.
       m_value = Nothing
