@@ -106,6 +106,7 @@ Namespace Grasshopper.Kernel.Types
         m_value = cloud
         ' Assigning a value directly means the goo no longer references a document object.
         ReferenceID = Guid.Empty
+        ClearCaches()
       End Set
     End Property
     Public Overrides ReadOnly Property TypeDescription() As String
@@ -201,6 +202,7 @@ Namespace Grasshopper.Kernel.Types
       m_value.Transform(xform)
       ' The transformed points no longer match the document object, so the reference is cut.
       ReferenceID = Guid.Empty
+      ClearCaches()
       Return Me
     End Function
     Public Overrides Function Morph(ByVal xmorph As SpaceMorph) As IGH_GeometricGoo
@@ -208,6 +210,7 @@ Namespace Grasshopper.Kernel.Types
       m_value.MakeDeformable()
       xmorph.Morph(m_value)
       ReferenceID = Guid.Empty
+      ClearCaches()
       Return Me
     End Function
 
@@ -349,7 +352,7 @@ Namespace Grasshopper.Kernel.Types
           Dim oRef = GH_PointCloudGetter.GetPointCloud()
           If oRef IsNot Nothing Then
             Owner.m_value = oRef.m_value
-            Owner.m_ref_guid = oRef.m_ref_guid
+            Owner.ReferenceID = oRef.m_ref_guid
             ' The picked value and id are copied first, then reloaded from the document by id.
             Owner.LoadGeometry()
           End If
