@@ -133,7 +133,7 @@ Namespace Grasshopper.Kernel.Types
           target = DirectCast(CObj(value), T)
         ElseIf targetType Is GetType(Char) Then
           Dim value As String = Nothing
-          If Not GH_Convert.ToString_Secondary(smartvalue, value) Or value.Length <> 1 Then Return False
+          If Not GH_Convert.ToString_Secondary(smartvalue, value) OrElse value.Length <> 1 Then Return False
           target = DirectCast(CObj(value(0)), T)
         ElseIf targetType Is GetType(String) Then
           Dim value As String = Nothing
@@ -359,9 +359,11 @@ Namespace Grasshopper.Kernel.Types
 
       ' FromFunc is looked up by name, so renaming it breaks this call; NonPublic is needed
       ' because it is Friend.
+      Dim funcType = GetType(Func(Of ,)).MakeGenericType(params(0).ParameterType, GetType(Boolean))
+      Dim func As Object = If(funcType.IsInstanceOfType(source), source, [Delegate].CreateDelegate(funcType, source, invoke))
       Return DirectCast(GetType(GH_Predicate).GetMethod("FromFunc", Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic) _
                                  .MakeGenericMethod(params(0).ParameterType) _
-                                 .Invoke(Nothing, {source}), GH_Predicate)
+                                 .Invoke(Nothing, {func}), GH_Predicate)
     End Function
     ''' <summary>
     ''' Casts any Grasshopper type to a GH_Predicate
