@@ -161,6 +161,7 @@ Public Class GH_String
     ''' Hash code of the goo
     ''' </summary>
     Public Function QC_Hash() As Integer Implements IGH_QuickCast.QC_Hash
+        If (m_value Is Nothing) Then Return 0
         Return m_value.GetHashCode
     End Function
 
@@ -172,7 +173,7 @@ Public Class GH_String
         Select Case other.QC_Type
             Case GH_QuickCastType.text
                 dA = GH_StringMatcher.LevenshteinDistance(m_value, other.QC_Text)
-                dB = GH_StringMatcher.LevenshteinDistance(m_value.ToUpperInvariant, other.QC_Text.ToUpperInvariant)
+                dB = GH_StringMatcher.LevenshteinDistance(If(m_value, String.Empty).ToUpperInvariant, If(other.QC_Text, String.Empty).ToUpperInvariant)
                 ' Case-sensitive and case-insensitive distances are averaged, so a difference only
                 ' in case counts half. For example, "abc" against "ABC" gives dA = 3, dB = 0,
                 ' distance 1.5.
@@ -264,8 +265,8 @@ Public Class GH_String
         ' Values of different quick-cast types are ordered by the type's enum value before their
         ' text is ever compared.
         If QC_Type <> other.QC_Type Then Return QC_Type.CompareTo(other.QC_Type)
-        ' String.CompareTo compares using the current culture.
-        Return m_value.CompareTo(other.QC_Text)
+        ' String.Compare compares using the current culture.
+        Return String.Compare(m_value, other.QC_Text)
     End Function
 
 #End Region
