@@ -113,6 +113,7 @@ Namespace Grasshopper.Kernel.Types
       End Get
     End Property
     Public Function QC_Hash() As Integer Implements IGH_QuickCast.QC_Hash
+      If m_value Is Nothing Then Return 0
       Return m_value.GetHashCode()
     End Function
     Public Function QC_Distance(other As IGH_QuickCast) As Double Implements IGH_QuickCast.QC_Distance
@@ -120,8 +121,10 @@ Namespace Grasshopper.Kernel.Types
       Select Case other.QC_Type
         Case GH_QuickCastType.text
           'Compute Levenshtein distance
-          Dim d1 As Integer = GH_StringMatcher.LevenshteinDistance(m_value, other.QC_Text)
-          Dim d2 As Integer = GH_StringMatcher.LevenshteinDistance(m_value.ToUpperInvariant, other.QC_Text.ToUpperInvariant)
+          Dim txtA As String = If(m_value, String.Empty)
+          Dim txtB As String = If(other.QC_Text, String.Empty)
+          Dim d1 As Integer = GH_StringMatcher.LevenshteinDistance(txtA, txtB)
+          Dim d2 As Integer = GH_StringMatcher.LevenshteinDistance(txtA.ToUpperInvariant, txtB.ToUpperInvariant)
           Return 0.5 * (d1 + d2)
 
         Case Else
