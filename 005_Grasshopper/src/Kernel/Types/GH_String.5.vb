@@ -163,11 +163,11 @@ Public Class GH_String
         End Function
 
       ''' <summary>
-      ''' Compares against the other value's text form with String.CompareTo, which is
+      ''' Compares against the other value's text form with String.Compare, which is
       ''' culture-sensitive, so any quick-cast kind is ordered as text.
       ''' </summary>
       Function QC_CompareTo(ByVal other As IGH_QuickCast) As Integer Implements IGH_QuickCast.QC_CompareTo
-          Return m_value.CompareTo(other.QC_Text)
+          Return String.Compare(m_value, other.QC_Text)
       End Function
 
 #End Region
@@ -230,7 +230,7 @@ Public Class GH_String
               End If
 
               Me.m_owner.Value = [in]
-              Return Nothing
+              Return True
           End Function
 
           <ComponentModel.Category("Misc"), _
