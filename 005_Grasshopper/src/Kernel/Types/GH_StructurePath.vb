@@ -43,8 +43,8 @@ Namespace Grasshopper.Kernel.Types
     Public Sub New(ByVal other As GH_StructurePath)
 
       MyBase.New(other)
-      ' This keeps the same non-null rule when the source instance holds no path.
-      If Me.m_value Is Nothing Then Me.m_value = New Data.GH_Path
+      ' This keeps the same non-null rule when the source instance holds no path; otherwise the path is copied.
+      If Me.m_value Is Nothing Then Me.m_value = New Data.GH_Path Else Me.m_value = New Data.GH_Path(Me.m_value)
 
     End Sub
 
