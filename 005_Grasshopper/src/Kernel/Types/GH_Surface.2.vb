@@ -220,16 +220,17 @@ Namespace Grasshopper.Kernel.Types
         Return m_value
       End Get
       Set(ByVal value As Brep)
-        m_value = value
-        m_mesh = Nothing
-        m_wires = Nothing
         ' More than one face is rejected, but zero faces is accepted, in which case Face returns
         ' Nothing. The old mesh and wires are released without being disposed.
-        If m_value IsNot Nothing Then
-          If m_value.Faces.Count > 1 Then
+        If value IsNot Nothing Then
+          If value.Faces.Count > 1 Then
             Throw New InvalidOperationException("GH_Surface cannot handle Breps with more than 1 face")
           End If
         End If
+        m_value = value
+        m_mesh = Nothing
+        m_wires = Nothing
+        m_UV_LUT.Clear()
       End Set
     End Property
 #End Region
@@ -662,10 +663,10 @@ Namespace Grasshopper.Kernel.Types
           Dim tmp As GH_Surface = Grasshopper.Getters.GH_SurfaceGetter.GetSurface()
 
           If (tmp IsNot Nothing) Then
-            ' Fields are assigned directly, bypassing the Value and ReferenceID setters, and the
-            ' value is not copied.
+            ' The value field is assigned directly, bypassing the Value setter, and the value is
+            ' not copied.
             Owner.m_value = tmp.m_value
-            Owner.m_ref_guid = tmp.m_ref_guid
+            Owner.ReferenceID = tmp.m_ref_guid
             Owner.LoadGeometry()
           End If
         Finally
@@ -1044,7 +1045,7 @@ Namespace Grasshopper.Kernel.Types
           value = Math.Min(value, 9999)
           value = Math.Max(value, 1)
           Dim dt = Owner.Value
-          Owner.Value = New DateTime(value, dt.Month, dt.Day, dt.Hour, dt.Minute, dt.Second, dt.Millisecond, dt.Kind)
+          Owner.Value = New DateTime(value, dt.Month, Math.Min(dt.Day, DateTime.DaysInMonth(value, dt.Month)), dt.Hour, dt.Minute, dt.Second, dt.Millisecond, dt.Kind)
         End Set
       End Property
 
@@ -1059,7 +1060,7 @@ Namespace Grasshopper.Kernel.Types
           value = Math.Min(value, 12)
           value = Math.Max(value, 1)
           Dim dt = Owner.Value
-          Owner.Value = New DateTime(dt.Year, value, dt.Day, dt.Hour, dt.Minute, dt.Second, dt.Millisecond, dt.Kind)
+          Owner.Value = New DateTime(dt.Year, value, Math.Min(dt.Day, DateTime.DaysInMonth(dt.Year, value)), dt.Hour, dt.Minute, dt.Second, dt.Millisecond, dt.Kind)
         End Set
       End Property
 
