@@ -70,14 +70,21 @@ Namespace Grasshopper.Kernel.Types
         Return Me.m_value
       End Get
       Set
-        Me.m_value = value
-        Me.m_mesh = Nothing
-        Me.m_wires = Nothing
         ' Null and single-face Breps are accepted; a Brep with more than one face raises
         ' InvalidOperationException.
-        If Me.m_value IsNot Nothing AndAlso Me.m_value.Faces.Count > 1 Then
+        If value IsNot Nothing AndAlso value.Faces.Count > 1 Then
           Throw New InvalidOperationException("GH_Surface cannot handle Breps with more than 1 face")
         End If
+        Me.m_value = value
+        Me.m_UV_LUT.Clear()
+        If Me.m_mesh IsNot Nothing Then Me.m_mesh.Dispose()
+        Me.m_mesh = Nothing
+        If Me.m_wires IsNot Nothing Then
+          For Each wire As Curve In Me.m_wires
+            wire.Dispose()
+          Next
+        End If
+        Me.m_wires = Nothing
       End Set
     End Property
 #End Region
@@ -640,7 +647,7 @@ Namespace Grasshopper.Kernel.Types
             ' The picked geometry is adopted, then LoadGeometry refreshes it from the document
             ' when it is referenced.
             Owner.m_value = i.m_value
-            Owner.m_ref_guid = i.m_ref_guid
+            Owner.ReferenceID = i.m_ref_guid
             Owner.LoadGeometry()
           End If
         Finally
@@ -1030,7 +1037,7 @@ Namespace Grasshopper.Kernel.Types
           value = Math.Min(value, 9999)
           value = Math.Max(value, 1)
           Dim t = Owner.Value
-          Owner.Value = New Date(value, t.Month, t.Day, t.Hour, t.Minute, t.Second, t.Millisecond, t.Kind)
+          Owner.Value = New Date(value, t.Month, Math.Min(t.Day, Date.DaysInMonth(value, t.Month)), t.Hour, t.Minute, t.Second, t.Millisecond, t.Kind)
         End Set
       End Property
       <System.ComponentModel.Category("日期"), System.ComponentModel.Description("当前日期的月份值")>
@@ -1042,7 +1049,7 @@ Namespace Grasshopper.Kernel.Types
           value = Math.Min(value, 12)
           value = Math.Max(value, 1)
           Dim t = Owner.Value
-          Owner.Value = New Date(t.Year, value, t.Day, t.Hour, t.Minute, t.Second, t.Millisecond, t.Kind)
+          Owner.Value = New Date(t.Year, value, Math.Min(t.Day, Date.DaysInMonth(t.Year, value)), t.Hour, t.Minute, t.Second, t.Millisecond, t.Kind)
         End Set
       End Property
 
