@@ -128,16 +128,17 @@ Namespace Grasshopper.Kernel.Types
                 Return m_value
             End Get
             Set(value As Rh_Common.Brep)
-                ' Cached mesh and wires are cleared before the face check. One face or an empty
+                ' Cached mesh and wires are cleared after the face check. One face or an empty
                 ' value is accepted, and more than one face throws.
-                m_value = value
-                m_mesh = Nothing
-                m_wires = Nothing
-                If (m_value IsNot Nothing) Then
-                    If (m_value.Faces.Count > 1) Then
+                If (value IsNot Nothing) Then
+                    If (value.Faces.Count > 1) Then
                         Throw New InvalidOperationException("GH_Surface cannot handle Breps with more than 1 face")
                     End If
                 End If
+                m_value = value
+                m_mesh = Nothing
+                m_wires = Nothing
+                m_UV_LUT.Clear()
             End Set
         End Property
 
@@ -254,7 +255,7 @@ Namespace Grasshopper.Kernel.Types
             ' matches any document object.
             m_value = m_value.Faces(0).DuplicateSurface.ToBrep
             m_ref_guid = Guid.Empty
-            m_UV_LUT.Clear()
+            ClearCaches()
             Return True
         End Function
 
@@ -570,7 +571,7 @@ Namespace Grasshopper.Kernel.Types
             Public ReadOnly Property LoopCount() As Integer
                 Get
                     If (Owner.Value Is Nothing) Then Return 0
-                    Return 1
+                    Return Owner.Value.Loops.Count
                 End Get
             End Property
 
