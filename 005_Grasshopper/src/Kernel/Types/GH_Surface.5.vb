@@ -401,7 +401,7 @@ Namespace Grasshopper.Kernel.Types
       If (m_wires Is Nothing) Then m_wires = m_value.DuplicateEdgeCurves()
       If (m_wires Is Nothing) Then Return
       For Each wire As Curve In m_wires
-        pl.DrawCurve(wire, color, 1)
+        pl.DrawCurve(wire, color, thickness)
       Next
     End Sub
 #End Region
@@ -544,7 +544,7 @@ Namespace Grasshopper.Kernel.Types
       Public ReadOnly Property Trimmed() As Boolean
         Get
           If Owner.Value Is Nothing Then Return False
-          Return Owner.Value.IsSurface
+          Return Not Owner.Value.IsSurface
         End Get
       End Property
       <System.ComponentModel.Category("Properties"), System.ComponentModel.Description("Valid surface geometry")> _
