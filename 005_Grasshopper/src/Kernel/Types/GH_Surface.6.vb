@@ -159,17 +159,18 @@ Namespace Grasshopper.Kernel.Types
         Return MyBase.m_value
       End Get
       Set(value__1 As Brep)
-        m_value = value__1
-        m_mesh = Nothing
-        m_wires = Nothing
-
-        If m_value IsNot Nothing Then
+        If value__1 IsNot Nothing Then
           ' Breps with more than one face are refused here; the other paths enforce the same rule
           ' by leaving the value empty.
-          If m_value.Faces.Count > 1 Then
+          If value__1.Faces.Count > 1 Then
             Throw New InvalidOperationException("GH_Surface cannot handle Breps with more than 1 face")
           End If
         End If
+
+        m_value = value__1
+        m_mesh = Nothing
+        m_wires = Nothing
+        m_UV_LUT.Clear()
       End Set
     End Property
     Public Overrides Property ReferenceID As Guid
@@ -267,6 +268,8 @@ Namespace Grasshopper.Kernel.Types
 
       m_ref_guid = Guid.Empty
       m_UV_LUT.Clear()
+      m_mesh = Nothing
+      m_wires = Nothing
       Return True
     End Function
 
