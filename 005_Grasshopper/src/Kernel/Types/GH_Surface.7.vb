@@ -135,14 +135,15 @@ Namespace Grasshopper.Kernel.Types
                 Return m_value
             End Get
             Set(value As Rhino.Geometry.Brep)
-                ' Mesh and wires are dropped before the face count is checked. Previews are
-                ' rebuilt from whatever was assigned.
+                If ((value IsNot Nothing) AndAlso (value.Faces.Count > 1)) Then
+                    Throw New InvalidOperationException("GH_Surface cannot handle Breps with more than 1 face")
+                End If
+                ' Mesh, wires and cached point tests are dropped after the face count is checked.
+                ' Previews are rebuilt from whatever was assigned.
                 m_value = value
                 m_mesh = Nothing
                 m_wires = Nothing
-                If ((m_value IsNot Nothing) AndAlso (m_value.Faces.Count > 1)) Then
-                    Throw New InvalidOperationException("GH_Surface cannot handle Breps with more than 1 face")
-                End If
+                m_UV_LUT.Clear()
             End Set
         End Property
 
@@ -330,8 +331,8 @@ Namespace Grasshopper.Kernel.Types
             Me.m_value = Me.m_value.Faces(0).DuplicateSurface.ToBrep
             Me.m_ref_guid = Guid.Empty
             ' Cached point tests depended on the old trims, so points that were Exterior may now
-            ' lie on the face.
-            Me.m_UV_LUT.Clear()
+            ' lie on the face. Mesh and wires described the trimmed shape as well.
+            Me.ClearCaches()
             Return True
         End Function
 
@@ -456,7 +457,7 @@ Namespace Grasshopper.Kernel.Types
             End If
             If (Me.m_wires Is Nothing) Then Exit Sub
             For Each crv As Curve In m_wires
-                pl.DrawCurve(crv, color, 1)
+                pl.DrawCurve(crv, color, thickness)
             Next
         End Sub
 
@@ -483,10 +484,9 @@ Namespace Grasshopper.Kernel.Types
         Public Overrides Function CastTo(Of T)(ByRef target As T) As Boolean
             If (Me.m_value Is Nothing) Then Return False
 
-            ' The order of these checks matters. A target of Object or GeometryBase already
-            ' matches the Surface test, so a general request gets the untrimmed underlying surface
-            ' rather than the trimmed Brep.
-            If GetType(T).IsAssignableFrom(GH_TypeLib.t_rc_surface) Then
+            ' A target of Object or GeometryBase matches both the Surface and the Brep test, so
+            ' it is left to the Brep test and a general request gets the trimmed Brep.
+            If GetType(T).IsAssignableFrom(GH_TypeLib.t_rc_surface) AndAlso Not GetType(T).IsAssignableFrom(GH_TypeLib.t_rc_brep) Then
                 ' DuplicateSurface drops the trim loops, so a Surface target covers the whole
                 ' untrimmed domain.
                 Dim ptarget As Object = m_value.Faces(0).DuplicateSurface
