@@ -145,10 +145,12 @@ Namespace Grasshopper.Kernel.Types
         Return m_Surface
       End Get
       Set(ByVal value As OnBrep)
-        ' The setter leaves the reference id and caches as they are. Assigning Nothing keeps the
+        ' The setter drops the reference id and clears the caches. Assigning Nothing keeps the
         ' old m_Trimmed value.
+        m_UUID = Guid.Empty
         m_Surface = value
         If (m_Surface IsNot Nothing) Then m_Trimmed = Not (m_Surface.IsSurface())
+        ClearCaches()
       End Set
     End Property
 
@@ -322,7 +324,8 @@ Morph_Done:
     End Function
     Public Function IsPointOnDomain(ByVal u As Double, ByVal v As Double) As Boolean
       ' This is an absolute slack on each domain. On a domain of 0 to 1, u = 1.00000000005 passes
-      ' and u = 1.000001 fails. The geometry must already be loaded.
+      ' and u = 1.000001 fails. The geometry is loaded first.
+      If (Not LoadGeometry()) Then Return False
       Dim eps As Double = 0.0000000001
 
       Dim t As OnInterval = m_Surface.m_S.Item(0).Domain(0)
