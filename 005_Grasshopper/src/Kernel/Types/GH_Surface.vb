@@ -66,8 +66,8 @@ Namespace Grasshopper.Kernel.Types
     End Structure
 
     ''' <summary>
-    ''' Holds results of IsPointOnFace. Entries are removed only by ClearCaches, which Load, Morph,
-    ''' Untrim, Read and CastFrom call.
+    ''' Holds results of IsPointOnFace. Entries are removed by the Value setter and by ClearCaches,
+    ''' which Load, Morph, Untrim, Read and CastFrom call.
     ''' </summary>
     Private m_UV_LUT As SortedDictionary(Of uv, Boolean) = New SortedDictionary(Of uv, Boolean)
 
@@ -231,13 +231,15 @@ Namespace Grasshopper.Kernel.Types
         Return m_value
       End Get
       Set(input As RhinoB.Brep)
+        If input IsNot Nothing Then
+          ' Zero-face and single-face Breps are accepted; only more than one face throws, and the
+          ' old value is kept.
+          If input.Faces.Count > 1 Then Throw New InvalidOperationException("GH_Surface cannot handle Breps with more than 1 face")
+        End If
         m_value = input
         m_meshes = Nothing
         m_wires = Nothing
-        If m_value IsNot Nothing Then
-          ' Zero-face and single-face Breps are accepted; only more than one face throws.
-          If m_value.Faces.Count > 1 Then Throw New InvalidOperationException("GH_Surface cannot handle Breps with more than 1 face")
-        End If
+        m_UV_LUT.Clear()
       End Set
     End Property
 
@@ -689,7 +691,7 @@ Namespace Grasshopper.Kernel.Types
           Dim srf = GH_SurfaceGetter.GetSurface()
           If srf IsNot Nothing Then
             Owner.m_value = srf.m_value
-            Owner.m_ref_guid = srf.m_ref_guid
+            Owner.ReferenceID = srf.m_ref_guid
             Owner.LoadGeometry()
           End If
         Finally
@@ -751,7 +753,7 @@ Namespace Grasshopper.Kernel.Types
       ReadOnly Property LoopCount As Integer
         Get
           If Owner.Value Is Nothing Then Return 0
-          Return 1
+          Return Owner.Value.Loops.Count
         End Get
       End Property
 
