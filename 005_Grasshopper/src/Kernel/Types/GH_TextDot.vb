@@ -447,8 +447,8 @@ Namespace Grasshopper.Kernel.Types
 
 #Region " proxy class "
     ''' <summary>
-    ''' Property grid proxy. It edits the owner's fields directly, bypassing the Value and
-    ''' ReferenceID setters.
+    ''' Property grid proxy. It edits the owner's value field directly, bypassing the Value
+    ''' setter.
     ''' </summary>
     Public Class GH_TextDotProxy : Inherits GH_GooProxy(Of GH_TextDot)
       Public Sub New(Value As GH_TextDot)
@@ -464,7 +464,7 @@ Namespace Grasshopper.Kernel.Types
           ' When the getter yields nothing, the owner is left unchanged.
           If point IsNot Nothing Then
             Me.Owner.m_value = point.m_value
-            Me.Owner.m_ref_guid = point.m_ref_guid
+            Me.Owner.ReferenceID = point.m_ref_guid
             Me.Owner.LoadGeometry()
           End If
         Finally
@@ -518,6 +518,7 @@ Namespace Grasshopper.Kernel.Types
         Get
           ' Edits made through the wrapper are written back into the held dot in place by
           ' P_Changed.
+          If Me.Owner.m_value Is Nothing Then Return Nothing
           Return New GH_Point3d_Wrapper(Me.Owner.m_value.Point, AddressOf Me.P_Changed)
         End Get
       End Property
