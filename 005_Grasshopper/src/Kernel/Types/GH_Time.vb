@@ -218,7 +218,7 @@ Namespace Grasshopper.Kernel.Types
           value = Math.Min(value, 9999)
           value = Math.Max(value, 1)
           With Owner.Value
-            Owner.Value = New DateTime(value, .Month, .Day, .Hour, .Minute, .Second, .Millisecond, .Kind)
+            Owner.Value = New DateTime(value, .Month, Math.Min(.Day, Date.DaysInMonth(value, .Month)), .Hour, .Minute, .Second, .Millisecond, .Kind)
           End With
         End Set
       End Property
@@ -232,7 +232,7 @@ Namespace Grasshopper.Kernel.Types
           value = Math.Min(value, 12)
           value = Math.Max(value, 1)
           With Owner.Value
-            Owner.Value = New DateTime(.Year, value, .Day, .Hour, .Minute, .Second, .Millisecond, .Kind)
+            Owner.Value = New DateTime(.Year, value, Math.Min(.Day, Date.DaysInMonth(.Year, value)), .Hour, .Minute, .Second, .Millisecond, .Kind)
           End With
         End Set
       End Property
