@@ -101,7 +101,7 @@ Namespace Grasshopper.Kernel.Types
       If (m_owner Is Nothing) Then Return Nothing
       If (m_owner_type Is Nothing) Then Return Nothing
 
-      Dim field As System.Reflection.FieldInfo = m_owner_type.GetField("m_userdata", System.Reflection.BindingFlags.IgnoreCase Or System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Public)
+      Dim field As System.Reflection.FieldInfo = m_owner_type.GetField("m_userdata", System.Reflection.BindingFlags.IgnoreCase Or System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance)
       If (field Is Nothing) Then Return Nothing
 
       ' The field's declared type must accept a GH_UserData, otherwise the SetValue call in
