@@ -102,7 +102,7 @@ Namespace Grasshopper.Kernel.Types
         Case GH_QuickCastType.pt
           Return other.QC_Distance(Me)
         Case GH_QuickCastType.vec
-          Return (New GH_Point(New Rhino.Geometry.Point3d(Me.m_value))).QC_Distance(Me)
+          Return (Me.m_value - other.QC_Vec()).Length
         Case GH_QuickCastType.text
           Return other.QC_Distance(New GH_String(GH_Format.FormatVector(Me.m_value)))
         Case Else
