@@ -215,7 +215,7 @@ Namespace Grasshopper.Kernel.Types
           t = other.QC_Distance(Me)
         Case GH_QuickCastType.vec
           Dim pt As New GH_Point(New Point3d(m_value))
-          t = pt.QC_Distance(Me)
+          t = pt.QC_Distance(other)
         Case GH_QuickCastType.text
           t = other.QC_Distance(New GH_String(GH_Format.FormatVector(m_value)))
         Case Else
