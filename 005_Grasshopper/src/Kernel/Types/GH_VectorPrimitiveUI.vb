@@ -49,10 +49,10 @@ Namespace Grasshopper.Kernel.Types
         Return False
       End Function
       ''' <summary>
-      ''' Shows the last accepted length text, not the length of the current Source.
+      ''' Shows the length of the current Source.
       ''' </summary>
       Public Overrides Function ToString() As String
-        Return String.Format(GH_ComponentParamServer.InvariantCulture, m_lastValidL)
+        Return Source.Length.ToString(GH_ComponentParamServer.InvariantCulture)
       End Function
 
 
@@ -139,7 +139,10 @@ Namespace Grasshopper.Kernel.Types
             End If
             ' Keeps the direction and replaces the magnitude. For example, (3,4,0) with length 10
             ' becomes (0.6,0.8,0) and then (6,8,0).
-            newVector.Unitize()
+            If Not newVector.Unitize() Then
+              AddRuntimeError("Cannot set the length of a zero vector")
+              Exit Property
+            End If
             newVector = val * newVector
             m_lastValidL = val.ToString(GH_ComponentParamServer.InvariantCulture)
             CurrentGoo = New GH_Vector(newVector)
