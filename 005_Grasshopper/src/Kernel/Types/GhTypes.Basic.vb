@@ -308,7 +308,7 @@ Namespace Grasshopper.Kernel.Types
           value = Math.Max(value, 1)
 
           Dim t As DateTime = m_owner.Value
-          m_owner.Value = New DateTime(value, t.Month, t.Day, t.Hour, t.Minute, t.Second, t.Millisecond, t.Kind)
+          m_owner.Value = New DateTime(value, t.Month, Math.Min(t.Day, DateTime.DaysInMonth(value, t.Month)), t.Hour, t.Minute, t.Second, t.Millisecond, t.Kind)
         End Set
       End Property
 
@@ -323,7 +323,7 @@ Namespace Grasshopper.Kernel.Types
           value = Math.Max(value, 1)
 
           Dim t As DateTime = m_owner.Value
-          m_owner.Value = New DateTime(t.Year, value, t.Day, t.Hour, t.Minute, t.Second, t.Millisecond, t.Kind)
+          m_owner.Value = New DateTime(t.Year, value, Math.Min(t.Day, DateTime.DaysInMonth(t.Year, value)), t.Hour, t.Minute, t.Second, t.Millisecond, t.Kind)
         End Set
       End Property
 
