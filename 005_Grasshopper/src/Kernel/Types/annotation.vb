@@ -419,7 +419,7 @@ Namespace Grasshopper.Kernel.Types
     End Property
     Public Shadows Property Value As Centermark
       Get
-        Return CType(MyBase.Value, Centermark)
+        Return TryCast(MyBase.Value, Centermark)
       End Get
       Set(value As Centermark)
         MyBase.Value = value
