@@ -64,7 +64,7 @@ Namespace Grasshopper.Kernel.Undo
             Dim undo_array() As IEH_UndoAction = m_undostack.ToArray()
 
             For Each item As IEH_UndoAction In undo_array
-                Dim ur As EH_ComplexUndoRecord = item
+                Dim ur As IEH_UndoAction = item
 
                 list.Add(ur.Name)
             Next
@@ -77,7 +77,7 @@ Namespace Grasshopper.Kernel.Undo
             Dim redo_array() As IEH_UndoAction = m_redostack.ToArray()
 
             For Each item As IEH_UndoAction In redo_array
-                Dim ur As EH_ComplexUndoRecord = item
+                Dim ur As IEH_UndoAction = item
                 list.Add(ur.Name)
             Next
             Return list
