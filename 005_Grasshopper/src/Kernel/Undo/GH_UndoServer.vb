@@ -228,6 +228,9 @@ Namespace Grasshopper.Kernel.Undo
       ' RecordAdded.
       ClearRedo()
       _undostack.Insert(0, record)
+      If _undostack.Count > _max Then
+        _undostack.RemoveRange(_max, _undostack.Count - _max)
+      End If
       _doc.OnUndoStateChanged(GH_UndoOperation.RecordAdded, record)
     End Sub
 
