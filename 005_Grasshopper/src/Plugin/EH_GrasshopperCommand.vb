@@ -59,7 +59,7 @@ Namespace Grasshopper.Plugin
 
       ' Create summary page
       Dim summary As New EH_HelpTopicSummary(topics)
-      summary.WriteTopicSummary(root_folder)
+      If Not summary.WriteTopicSummary(root_folder) Then Return IRhinoCommand.result.failure
 
       ' Display summary page
       Try
