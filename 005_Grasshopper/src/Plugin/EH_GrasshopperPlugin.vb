@@ -63,6 +63,7 @@ Public Class EH_GrasshopperPlugin
         Try
             EH_LogServer.AddMessage("Plugin help displayed", Kernel.EH_RuntimeMessageType.Info, Nothing)
             System.Diagnostics.Process.Start("http://wiki.vendor.example/default.aspx/ExplicitHistoryPluginMainPage.html")
+            Return True
         Catch ex As Exception
             'Discard.
         End Try
@@ -260,6 +261,7 @@ Public Class EH_GrasshopperPlugin
             Dim KEY As Microsoft.Win32.RegistryKey
             KEY = Microsoft.Win32.Registry.ClassesRoot.CreateSubKey(iExtension)
             KEY.SetValue(Nothing, iDescription)
+            KEY.Close()
 
             ' The description doubles as the class key name. The extension key's default value
             ' points at it, and its DefaultIcon subkey holds the icon path. Registry errors, such
@@ -269,6 +271,8 @@ Public Class EH_GrasshopperPlugin
 
             Dim KeyDefaultIcon As Microsoft.Win32.RegistryKey = KEY.CreateSubKey("DefaultIcon")
             KeyDefaultIcon.SetValue(Nothing, iIconPath)
+            KeyDefaultIcon.Close()
+            KEY.Close()
         Catch ex As Exception
             'Discard
         End Try
