@@ -272,9 +272,9 @@ Public NotInheritable Class EH_InstanceServer
   ''' </summary>
   Public Shared ReadOnly Property BaseDirectory As String
     Get
-      ' GetCallingAssembly gives the directory of whichever assembly calls this property, which is
-      ' not always this one.
-      Dim executingAssemblyLocation As String = Reflection.Assembly.GetCallingAssembly.Location
+      ' GetExecutingAssembly gives the directory of the assembly that holds this class, whichever
+      ' assembly calls this property.
+      Dim executingAssemblyLocation As String = Reflection.Assembly.GetExecutingAssembly.Location
       Return IO.Path.GetDirectoryName(executingAssemblyLocation)
     End Get
   End Property
