@@ -78,19 +78,20 @@ Public Class GH_GrasshopperBakeCommand
 
         If Not m_obj Is Nothing Then
 
-            Dim ui As New GH_RhAttributesEditor
-            ui.SetDefaultAttributes()
-            GH_WindowsFormUtil.CenterFormOnCursor(ui, True)
-            Dim rc As DialogResult = ui.ShowDialog
-            ' Cancelling returns before the fields are cleared, so ActiveObject stays set for the
-            ' next run.
-            If rc <> DialogResult.OK Then Return IRhinoCommand.result.nothing
+            Using ui As New GH_RhAttributesEditor
+                ui.SetDefaultAttributes()
+                GH_WindowsFormUtil.CenterFormOnCursor(ui, True)
+                Dim rc As DialogResult = ui.ShowDialog
+                ' Cancelling returns before the fields are cleared, so ActiveObject stays set for the
+                ' next run.
+                If rc <> DialogResult.OK Then Return IRhinoCommand.result.nothing
 
-            m_obj.BakeGeometry(context.m_doc, ui.GetAttributes)
-            m_doc = Nothing
-            m_obj = Nothing
-            context.m_doc.Regen()
-            Return IRhinoCommand.result.success
+                m_obj.BakeGeometry(context.m_doc, ui.GetAttributes)
+                m_doc = Nothing
+                m_obj = Nothing
+                context.m_doc.Regen()
+                Return IRhinoCommand.result.success
+            End Using
 
         End If
 
