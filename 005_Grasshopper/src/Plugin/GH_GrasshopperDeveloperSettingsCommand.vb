@@ -19,14 +19,15 @@ Namespace Grasshopper.Plugin
     End Function
 
     Public Overrides Function RunCommand(ByVal context As IRhinoCommandContext) As IRhinoCommand.result
-      Dim edit As New GUI.GH_DeveloperSettings
+      Using edit As New GUI.GH_DeveloperSettings
 
-      ' Only OK counts as success; any other way of closing reports cancel to Rhino.
-      If (edit.ShowDialog(RhUtil.RhinoApp().MainWnd()) = DialogResult.OK) Then
-        Return IRhinoCommand.result.success
-      Else
-        Return IRhinoCommand.result.cancel
-      End If
+        ' Only OK counts as success; any other way of closing reports cancel to Rhino.
+        If (edit.ShowDialog(RhUtil.RhinoApp().MainWnd()) = DialogResult.OK) Then
+          Return IRhinoCommand.result.success
+        Else
+          Return IRhinoCommand.result.cancel
+        End If
+      End Using
     End Function
 
   End Class
