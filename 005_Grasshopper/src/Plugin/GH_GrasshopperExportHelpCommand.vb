@@ -83,8 +83,10 @@ Public Class GH_GrasshopperExportHelpCommand
                 ' written above.
                 m_html_path = String.Format("{0}.{1}.{2}.htm", m_category, m_subcategory, m_uuid)
                 m_html_path = StripInvalidPathChars(m_html_path)
-                m_icon_path = String.Format("{0}.{1}.{2}.png", m_category, m_subcategory, m_uuid)
-                m_icon_path = StripInvalidPathChars(m_icon_path)
+                If obj.Icon_24x24 IsNot Nothing Then
+                    m_icon_path = String.Format("{0}.{1}.{2}.png", m_category, m_subcategory, m_uuid)
+                    m_icon_path = StripInvalidPathChars(m_icon_path)
+                End If
                 Return True
 
             Catch ex As Exception
@@ -446,9 +448,9 @@ Public Class GH_GrasshopperExportHelpCommand
         Next
 
         Dim summary As GH_HelpTopicSummary = New GH_HelpTopicSummary(topics)
-        ' The result is ignored. A failed summary, or a failure to open it with the default
-        ' program, is swallowed, and the command still reports success.
-        summary.WriteTopicSummary(folder_path)
+        ' A failed summary makes the command fail. A failure to open it with the default
+        ' program is swallowed, and the command still reports success.
+        If Not summary.WriteTopicSummary(folder_path) Then Return IRhinoCommand.result.failure
 
         Try
             Diagnostics.Process.Start(summary.SummaryPath)
