@@ -61,7 +61,9 @@ Namespace Grasshopper.Plugin
     Public Overrides Function OnDisplayPlugInHelp(ByVal hWnd As System.Windows.Forms.IWin32Window) As Boolean
       Try
         System.Diagnostics.Process.Start("http://www.product-site.example/")
+        Return True
       Catch ex As System.Exception
+        Return False
       End Try
     End Function
 
@@ -197,12 +199,15 @@ Namespace Grasshopper.Plugin
 
         maingroup = Registry.ClassesRoot.CreateSubKey(iExtension)
         maingroup.SetValue(Nothing, iDescription)
+        maingroup.Close()
 
         maingroup = Registry.ClassesRoot.CreateSubKey(iDescription)
         maingroup.SetValue(Nothing, iDescription)
 
         iconkey = maingroup.CreateSubKey("DefaultIcon")
         iconkey.SetValue(Nothing, iIconPath)
+        iconkey.Close()
+        maingroup.Close()
 
       Catch ex As Exception
       End Try
