@@ -11,7 +11,7 @@ Namespace Grasshopper.Plugin
 
         Public ReadOnly Property IsValid As Boolean
             Get
-                Return DataAge = TimeSpan.MaxValue
+                Return DataAge <> TimeSpan.MaxValue
             End Get
         End Property
 
