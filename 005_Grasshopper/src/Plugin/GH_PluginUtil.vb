@@ -99,6 +99,7 @@ Public NotInheritable Class GH_PluginUtil
     ' The culture, skin and Voronoi steps above have already run when this returns False, but no
     ' panel gets registered.
     If plugin Is Nothing Then
+      message = "The Grasshopper plugin could not be found."
       Return False
     End If
 
@@ -435,9 +436,13 @@ Public NotInheritable Class GH_PluginUtil
       If Not File.Exists(iIconPath) Then Exit Sub
       Dim maingroup As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.ClassesRoot.CreateSubKey(iExtension)
       maingroup.SetValue(Nothing, iDescription)
+      maingroup.Close()
       maingroup = Microsoft.Win32.Registry.ClassesRoot.CreateSubKey(iDescription)
       maingroup.SetValue(Nothing, iDescription)
-      maingroup.CreateSubKey("DefaultIcon").SetValue(Nothing, iIconPath)
+      Dim iconkey As Microsoft.Win32.RegistryKey = maingroup.CreateSubKey("DefaultIcon")
+      iconkey.SetValue(Nothing, iIconPath)
+      iconkey.Close()
+      maingroup.Close()
     Catch ex As Exception
     End Try
   End Sub
