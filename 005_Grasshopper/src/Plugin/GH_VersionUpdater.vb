@@ -66,10 +66,12 @@ Namespace Grasshopper.Plugin
     End Sub
     Private Sub BeginVersionCheck_Threaded()
       Try
-        Dim wc As New WebClient()
-        ' This runs on the worker thread. Any download or parse failure ends in the empty Catch,
-        ' so no notification appears.
-        Dim dta As Byte() = wc.DownloadData(UpdateVersionURL)
+        Dim dta As Byte()
+        Using wc As New WebClient()
+          ' This runs on the worker thread. Any download or parse failure ends in the empty Catch,
+          ' so no notification appears.
+          dta = wc.DownloadData(UpdateVersionURL)
+        End Using
 
         If (dta Is Nothing) Then Exit Sub
         If (dta.Length = 0) Then Exit Sub
@@ -169,7 +171,7 @@ Namespace Grasshopper.Plugin
     ''' </summary>
     Friend Shared Sub DestroyUpdateNotification()
       If (Not m_icon Is Nothing) Then
-        RemoveHandler m_icon.MouseDoubleClick, AddressOf UpdateIconClicked
+        RemoveHandler m_icon.MouseClick, AddressOf UpdateIconClicked
         RemoveHandler m_icon.BalloonTipClicked, AddressOf UpdateIconBalloonClicked
         m_icon.Visible = False
         m_icon.Dispose()
