@@ -55,13 +55,14 @@ Namespace Grasshopper.RSS
     ''' </summary>
     ReadOnly Property Items() As List(Of EH_RSS_Item)
       Get
-        If m_items Is Nothing Then Return Nothing
+        Dim lst As List(Of EH_RSS_Item) = m_items
+        If lst Is Nothing Then Return Nothing
         Dim rc As New List(Of EH_RSS_Item)
         Try
-          Threading.Monitor.Enter(m_items)
-          rc.AddRange(m_items)
+          Threading.Monitor.Enter(lst)
+          rc.AddRange(lst)
         Finally
-          Threading.Monitor.Exit(m_items)
+          Threading.Monitor.Exit(lst)
         End Try
         Return rc
       End Get
@@ -96,9 +97,9 @@ Namespace Grasshopper.RSS
       m_items = Nothing
       m_items = New List(Of EH_RSS_Item)
 
+      Dim channelrdr As XmlReader = Nothing
       Try
 
-        Dim channelrdr As XmlReader
         Select Case Channel
 
           Case EH_RSS_Channel.EH_Topics : channelrdr = Xml.XmlReader.Create(RSS_Topic_Channel)
@@ -124,7 +125,9 @@ Namespace Grasshopper.RSS
             '
             ' cleanup
             '
-            m_items.Clear()
+            SyncLock m_items
+              m_items.Clear()
+            End SyncLock
             m_items = Nothing
 
             m_state = EH_RSS_State.Aborted
@@ -177,7 +180,9 @@ Namespace Grasshopper.RSS
               ElseIf ntype = XmlNodeType.EndElement Then
 
                 If name = "ITEM" Then
-                  m_items.Add(tmp_item)
+                  SyncLock m_items
+                    m_items.Add(tmp_item)
+                  End SyncLock
                   Exit While
                 End If
 
@@ -192,6 +197,8 @@ Namespace Grasshopper.RSS
       Catch e As Exception
         m_state = EH_RSS_State.Aborted
         m_failurereason = "Exception: " + e.Message
+      Finally
+        If channelrdr IsNot Nothing Then channelrdr.Close()
       End Try
     End Sub
 
