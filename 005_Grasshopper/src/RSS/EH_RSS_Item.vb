@@ -83,6 +83,10 @@ Namespace Grasshopper.RSS
                 ' Assumes an RFC 822 style pubDate such as "Tue, 10 Jun 2003 04:00:00 GMT".
                 ' Dropping 4 leading and 3 trailing characters leaves "10 Jun 2003 04:00:00" after
                 ' the trim.
+                If value Is Nothing OrElse value.Length < 7 Then
+                    m_time = DateTime.MinValue
+                    Exit Property
+                End If
                 value = value.Substring(4) 'remove DOW
                 value = value.Substring(0, value.Length - 3) 'remove timezone
                 value = value.Trim() 'ensure no leading or trailing whitespace
