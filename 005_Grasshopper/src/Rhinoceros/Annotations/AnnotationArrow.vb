@@ -251,6 +251,7 @@ Namespace Grasshopper.Rhinoceros.Annotations
         If String.Equals(str, Rectangle.Attribs.ToString(), StringComparison.OrdinalIgnoreCase) Then Return Rectangle
         If String.Equals(str, ThinArrow.Attribs.ToString(), StringComparison.OrdinalIgnoreCase) Then Return ThinArrow
         If String.Equals(str, ThinnerArrow.Attribs.ToString(), StringComparison.OrdinalIgnoreCase) Then Return ThinnerArrow
+        If String.Equals(str, DatumArrow.Attribs.ToString(), StringComparison.OrdinalIgnoreCase) Then Return DatumArrow
       End If
       ' Nothing, unmatched strings and every other source type give Nothing.
       Return Nothing
