@@ -193,7 +193,8 @@ Namespace Grasshopper.Rhinoceros.Annotations
       End Function
 
       Protected Overloads Function Equals(other As Object, comparer As IEqualityComparer) As Boolean
-        Return Equivalents(TryCast(other, Attributes), EquivalenceComparisons.AsEquivalenceComparer(comparer))
+        Dim otherAttributes = TryCast(other, Attributes)
+        Return otherAttributes IsNot Nothing AndAlso Equivalents(otherAttributes, EquivalenceComparisons.AsEquivalenceComparer(comparer))
       End Function
 
       Private Function IStructuralEquatable_Equals(other As Object, comparer As IEqualityComparer) As Boolean Implements IStructuralEquatable.Equals
@@ -266,9 +267,9 @@ Namespace Grasshopper.Rhinoceros.Annotations
         result.Arrow2 = If(dimStyle.IsFieldOverriden(DimensionStyle.Field.ArrowType2), AnnotationArrow.From(dimStyle.ArrowType2, dimStyle.ArrowBlockId2, doc), Nothing)
         result.LeaderArrow = If(dimStyle.IsFieldOverriden(DimensionStyle.Field.LeaderArrowType), AnnotationArrow.From(dimStyle.LeaderArrowType, dimStyle.LeaderArrowBlockId, doc), Nothing)
         result.FitArrow = If(dimStyle.IsFieldOverriden(DimensionStyle.Field.ArrowFit), CType(dimStyle.FitArrow, DimensionStyle.ArrowFit?), New DimensionStyle.ArrowFit?())
-        result.ClippingArrow1 = CType(If(dimStyle.IsFieldOverriden(DimensionStyle.Field.ClippingArrowType1), dimStyle.ClippingArrowType1, Nothing), ClippingArrow)
-        result.ClippingArrow2 = CType(If(dimStyle.IsFieldOverriden(DimensionStyle.Field.ClippingArrowType2), dimStyle.ClippingArrowType2, Nothing), ClippingArrow)
-        result.ClippingArrowSize = If(dimStyle.IsFieldOverriden(DimensionStyle.Field.ClippingArrowLength), dimStyle.ClippingArrowLength, 0.0)
+        result.ClippingArrow1 = If(dimStyle.IsFieldOverriden(DimensionStyle.Field.ClippingArrowType1), CType(dimStyle.ClippingArrowType1, ClippingArrow), Nothing)
+        result.ClippingArrow2 = If(dimStyle.IsFieldOverriden(DimensionStyle.Field.ClippingArrowType2), CType(dimStyle.ClippingArrowType2, ClippingArrow), Nothing)
+        result.ClippingArrowSize = If(dimStyle.IsFieldOverriden(DimensionStyle.Field.ClippingArrowLength), CType(dimStyle.ClippingArrowLength, Double?), New Double?())
 
         Return result
       End Function
