@@ -224,7 +224,7 @@ Namespace Grasshopper.Rhinoceros.Annotations
             Protected Overloads Function Equals(other As Object, comparer As IEqualityComparer) As Boolean
                 ' Any comparer is turned into an equivalence comparer so that both Equals
                 ' overloads share one field-by-field comparison.
-                Return Equivalents(TryCast(other, Attributes), EquivalenceComparisons.AsEquivalenceComparer(comparer))
+                Return TypeOf other Is Attributes AndAlso Equivalents(DirectCast(other, Attributes), EquivalenceComparisons.AsEquivalenceComparer(comparer))
             End Function
 
             Private Function StructuralEquals(other As Object, comparer As IEqualityComparer) As Boolean Implements IStructuralEquatable.Equals
