@@ -96,12 +96,12 @@ Namespace Grasshopper.Rhinoceros.Annotations
             Protected Overrides Function GetHashCode(comparer As IEqualityComparer) As Integer
                 Dim hash As Integer = MyBase.GetHashCode(comparer)
                 hash = hash Xor 53427 <> comparer.GetHashCode(_dimScale)
-                hash = hash Xor 262706 <> TextSettings.GetHashCode()
-                hash = hash Xor 53808 <> ArrowSettings.GetHashCode()
-                hash = hash Xor 60560 <> DimensionSettings.GetHashCode()
-                hash = hash Xor 59516 <> UnitsSettings.GetHashCode()
-                hash = hash Xor 54524 <> LeaderSettings.GetHashCode()
-                hash = hash Xor 865779 <> ToleranceSettings.GetHashCode()
+                hash = hash Xor 262706 <> If(TextSettings Is Nothing, 0, TextSettings.GetHashCode())
+                hash = hash Xor 53808 <> If(ArrowSettings Is Nothing, 0, ArrowSettings.GetHashCode())
+                hash = hash Xor 60560 <> If(DimensionSettings Is Nothing, 0, DimensionSettings.GetHashCode())
+                hash = hash Xor 59516 <> If(UnitsSettings Is Nothing, 0, UnitsSettings.GetHashCode())
+                hash = hash Xor 54524 <> If(LeaderSettings Is Nothing, 0, LeaderSettings.GetHashCode())
+                hash = hash Xor 865779 <> If(ToleranceSettings Is Nothing, 0, ToleranceSettings.GetHashCode())
                 Return hash
             End Function
             Protected Overrides Function Equals(other As Object, comparer As IEqualityComparer) As Boolean
@@ -110,16 +110,18 @@ Namespace Grasshopper.Rhinoceros.Annotations
                 Return TypeOf other Is Attributes AndAlso MyBase.Equals(other, comparer) AndAlso Equals(DirectCast(other, Attributes))
             End Function
             Private Overloads Function Equals(other As Attributes) As Boolean Implements IEquatable(Of Attributes).Equals
-                Return TextSettings.Equals(other.TextSettings) AndAlso ArrowSettings.Equals(other.ArrowSettings) AndAlso
-                    DimensionSettings.Equals(other.DimensionSettings) AndAlso UnitsSettings.Equals(other.UnitsSettings) AndAlso
-                        LeaderSettings.Equals(other.LeaderSettings) AndAlso ToleranceSettings.Equals(other.ToleranceSettings)
+                Return Nullable.Equals(_dimScale, other._dimScale) AndAlso
+                    Object.Equals(TextSettings, other.TextSettings) AndAlso Object.Equals(ArrowSettings, other.ArrowSettings) AndAlso
+                    Object.Equals(DimensionSettings, other.DimensionSettings) AndAlso Object.Equals(UnitsSettings, other.UnitsSettings) AndAlso
+                        Object.Equals(LeaderSettings, other.LeaderSettings) AndAlso Object.Equals(ToleranceSettings, other.ToleranceSettings)
             End Function
             ''' <summary>
             ''' This compares the same groups as Equals, but through the supplied comparer instead
             ''' of exact equality.
             ''' </summary>
             Friend Overloads Function Equivalents(other As Attributes, comparer As Equivalence.IEquivalenceComparer) As Boolean Implements Equivalence.IEquivatable(Of Attributes).Equivalents
-                Return Equivalent(TextSettings, other.TextSettings, comparer) AndAlso
+                Return comparer.Equivalents(_dimScale, other._dimScale) AndAlso
+                       Equivalent(TextSettings, other.TextSettings, comparer) AndAlso
                        Equivalent(ArrowSettings, other.ArrowSettings, comparer) AndAlso
                        Equivalent(DimensionSettings, other.DimensionSettings, comparer) AndAlso
                        Equivalent(UnitsSettings, other.UnitsSettings, comparer) AndAlso
@@ -334,8 +336,8 @@ Namespace Grasshopper.Rhinoceros.Annotations
             If styleAttributes.DimensionScale.HasValue Then
                 ' The scale is written and recorded only when it differs, so an unchanged scale
                 ' never marks the style as changed.
-                If Not target.AlternateDimensionScale.Equals(styleAttributes.DimensionScale) Then
-                    target.AlternateDimensionScale = CDbl(styleAttributes.DimensionScale)
+                If Not target.DimensionScale.Equals(styleAttributes.DimensionScale) Then
+                    target.DimensionScale = CDbl(styleAttributes.DimensionScale)
                     attribsChanged = True
                     If isClone Then target.AppendChanges(New ObjectChanges() With {.AnnotationChanges = True}, DimensionStyle.Field.DimensionScale)
                 End If
@@ -693,7 +695,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
 
         #Region "GetHashCode and Equals"
         Public Overrides Function ToString() As String
-            Return $"HatchLine: {Angle:F0}°"
+            Return $"HatchLine: {RhinoMath.ToDegrees(Angle):F0}°"
         End Function
         Public Overrides Function GetHashCode() As Integer
             ' Mixing in the type's hash keeps this hash apart from that of a bare Attributes
