@@ -101,9 +101,9 @@ Namespace Grasshopper.Rhinoceros.Annotations
     Public Shared Narrowing Operator CType(settings As GH_AnnotationArrowSettings) As DimensionStyle
       If (settings Is Nothing) Then Return Nothing
       Dim dimStyle As New DimensionStyle
-      If (settings.Arrow1 IsNot Nothing) Then dimStyle.ArrowType1 = settings.Arrow1.ArrowType.Value
+      If (settings.Arrow1 IsNot Nothing AndAlso settings.Arrow1.ArrowType.HasValue) Then dimStyle.ArrowType1 = settings.Arrow1.ArrowType.Value
 
-      If (settings.Arrow2 IsNot Nothing) Then dimStyle.ArrowType2 = settings.Arrow2.ArrowType.Value
+      If (settings.Arrow2 IsNot Nothing AndAlso settings.Arrow2.ArrowType.HasValue) Then dimStyle.ArrowType2 = settings.Arrow2.ArrowType.Value
 
       If (settings.ArrowSize.HasValue) Then dimStyle.ArrowLength = settings.ArrowSize.Value
 
@@ -111,7 +111,7 @@ Namespace Grasshopper.Rhinoceros.Annotations
 
       If (settings.FitArrow.HasValue) Then dimStyle.FitArrow = settings.FitArrow.Value
 
-      If (settings.LeaderArrow IsNot Nothing) Then dimStyle.LeaderArrowType = settings.LeaderArrow.ArrowType.Value
+      If (settings.LeaderArrow IsNot Nothing AndAlso settings.LeaderArrow.ArrowType.HasValue) Then dimStyle.LeaderArrowType = settings.LeaderArrow.ArrowType.Value
 
       If (settings.LeaderArrowSize.HasValue) Then dimStyle.LeaderArrowLength = settings.LeaderArrowSize.Value
       Return dimStyle
@@ -189,6 +189,9 @@ Namespace Grasshopper.Rhinoceros.Annotations
         GH_ModelData.Write(writer, "ArrowSize", ArrowSize)
         GH_ModelData.Write(writer, "LeaderArrowSize", LeaderArrowSize)
         GH_ModelData.Write(writer, "DimensionInline", DimensionInline)
+        GH_ModelData.Write(writer, "Arrow1", Arrow1)
+        GH_ModelData.Write(writer, "Arrow2", Arrow2)
+        GH_ModelData.Write(writer, "LeaderArrow", LeaderArrow)
 
         GH_ModelData.Write(writer, "FitArrow", FitArrow)
         Return True
@@ -200,6 +203,9 @@ Namespace Grasshopper.Rhinoceros.Annotations
         GH_ModelData.Read(reader, "ArrowSize", ArrowSize)
         GH_ModelData.Read(reader, "LeaderArrowSize", LeaderArrowSize)
         GH_ModelData.Read(reader, "DimensionInline", DimensionInline)
+        GH_ModelData.Read(reader, "Arrow1", Arrow1)
+        GH_ModelData.Read(reader, "Arrow2", Arrow2)
+        GH_ModelData.Read(reader, "LeaderArrow", LeaderArrow)
 
         GH_ModelData.Read(reader, "FitArrow", FitArrow)
         Return True
