@@ -270,6 +270,7 @@ Namespace Grasshopper.Rhinoceros.Annotations
         m_value.MakeDeformable()
       End If
       m_value.Transform(xform)
+      ClearCaches()
       ' The value is changed in place and the same instance is returned. The reference is cleared
       ' because the geometry no longer matches the document object.
       ReferenceID = Guid.Empty
@@ -280,6 +281,7 @@ Namespace Grasshopper.Rhinoceros.Annotations
       ' Morphs always make the annotation deformable first.
       m_value.MakeDeformable()
       xmorph.Morph(m_value)
+      ClearCaches()
       ReferenceID = Guid.Empty
       Return Me
     End Function
@@ -520,11 +522,11 @@ Namespace Grasshopper.Rhinoceros.Annotations
             Case DimensionStyle.Field.LeaderTextVerticalAlignment
               target.LeaderTextVerticalAlignment = source.LeaderTextVerticalAlignment
             Case DimensionStyle.Field.LeaderContentAngleStyle
-              target.DimTextAngleType = source.DimTextAngleType
+              target.LeaderContentAngleType = source.LeaderContentAngleType
             Case DimensionStyle.Field.LeaderCurveType
               target.LeaderCurveType = source.LeaderCurveType
             Case DimensionStyle.Field.LeaderContentAngle
-              target.DimTextAngleType = source.DimTextAngleType
+              target.LeaderContentAngleRadians = source.LeaderContentAngleRadians
             Case DimensionStyle.Field.LeaderHasLanding
               target.LeaderHasLanding = source.LeaderHasLanding
             Case DimensionStyle.Field.LeaderLandingLength
