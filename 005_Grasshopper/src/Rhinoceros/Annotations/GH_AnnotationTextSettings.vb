@@ -66,6 +66,8 @@ Namespace Grasshopper.Rhinoceros.Annotations
       If settings.MaskColorSource.HasValue Then text.MaskColorSource = CType(settings.MaskColorSource, MaskType)
       If settings.MaskFrame.HasValue Then text.MaskFrameType = CType(settings.MaskFrame, MaskFrame)
       If settings.MaskOffset.HasValue Then text.MaskOffset = CDbl(settings.MaskOffset)
+      If settings.TextHorizontalAlignment.HasValue Then text.TextHorizontalAlignment = CType(settings.TextHorizontalAlignment, TextHorizontalAlignment)
+      If settings.TextVerticalAlignment.HasValue Then text.TextVerticalAlignment = CType(settings.TextVerticalAlignment, TextVerticalAlignment)
       If settings.FitText.HasValue Then text.FitText = CType(settings.FitText, TextFit)
       Return text
     End Operator
