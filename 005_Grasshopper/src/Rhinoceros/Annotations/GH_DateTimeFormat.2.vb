@@ -61,7 +61,7 @@ Namespace Grasshopper.Rhinoceros.Annotations
     End Sub
 
     Public Overrides Function Duplicate() As IGH_Goo
-      Return New GH_DateTimeFormat(Value)
+      Return New GH_DateTimeFormat(Value) With {.CurrentDateTime = CurrentDateTime}
     End Function
 
     Public Overrides Function CastFrom(source As Object) As Boolean
