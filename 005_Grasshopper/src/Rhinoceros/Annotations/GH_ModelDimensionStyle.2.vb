@@ -124,13 +124,13 @@ Namespace Grasshopper.Rhinoceros.Annotations
 
     ''' <summary>
     ''' Copies these attributes onto target, or onto a new detached style when target is Nothing.
-    ''' Returns Nothing when there are no attributes or the name is blank. Setting groups that are
+    ''' Returns Nothing when there are no attributes, or with no target when the name is blank. Setting groups that are
     ''' Nothing are skipped, so target keeps its own values for them.
     ''' </summary>
     Friend Function ToDimensionStyle(Optional target As DimensionStyle = Nothing) As DimensionStyle
       Dim at = Attribs
       If at Is Nothing Then Return Nothing
-      If String.IsNullOrWhiteSpace(at.FullName) Then Return Nothing
+      If target Is Nothing AndAlso String.IsNullOrWhiteSpace(at.FullName) Then Return Nothing
       If target Is Nothing Then
         target = New DimensionStyle
         ' Every detached style built here gets this same fixed Id, not a fresh one.
