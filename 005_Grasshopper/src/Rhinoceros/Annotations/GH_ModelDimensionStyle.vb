@@ -357,13 +357,13 @@ Namespace Grasshopper.Rhinoceros.Annotations
     End Operator
     ''' <summary>
     ''' Writes these attributes onto target, or onto a new style when none is given. Returns Nothing
-    ''' when the path is blank, because the style needs a name. Unset groups and an unset scale
+    ''' when no target is given and the path is blank, because a new style needs a name. Unset groups and an unset scale
     ''' leave the target's existing values unchanged.
     ''' </summary>
     Friend Function ToDimensionStyle(Optional [target] As DimensionStyle = Nothing) As DimensionStyle
       Dim attributes As Attributes = Me.Attribs
       If attributes Is Nothing Then Return Nothing
-      If String.IsNullOrWhiteSpace(attributes.Path) Then Return Nothing
+      If [target] Is Nothing AndAlso String.IsNullOrWhiteSpace(attributes.Path) Then Return Nothing
 
       If [target] Is Nothing Then
         ' A fresh target gets this fixed Id rather than a new one.
