@@ -275,8 +275,8 @@ Namespace Grasshopper.Rhinoceros.Annotations
 
       styleAttributes = Me.Attribs
       If styleAttributes Is Nothing Then Return Nothing
-      ' A style with no usable name cannot be built, so Nothing is returned.
-      If String.IsNullOrWhiteSpace(CStr(styleAttributes.Path)) Then Return Nothing
+      ' Without a target, a style with no usable name cannot be built, so Nothing is returned.
+      If target Is Nothing AndAlso String.IsNullOrWhiteSpace(CStr(styleAttributes.Path)) Then Return Nothing
 
       If target Is Nothing Then
         ' A fresh target takes Unset's id, which is the Default id because Unset is the Default
@@ -728,7 +728,7 @@ Namespace Grasshopper.Rhinoceros.Annotations
               ' style, so settings left unset here go back to defaults. Otherwise the settings are
               ' written onto the existing style, and any setting left unset keeps the value
               ' already in the document.
-              existing = modelContent.ToDimensionStyle(If(tracked, Nothing, existing))
+              existing = modelContent.ToDimensionStyle(If(tracked, New DimensionStyle() With {.Id = ModelAnnotationStyle.Unset.Id.Value}, existing))
               ' The name is set again after building because ToDimensionStyle takes the name from
               ' Path, which can differ from the batch name chosen above.
               existing.Name = CStr(batch)
