@@ -42,7 +42,6 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
 
     Protected Overrides Function Prompt_Singular(ByRef value As GH_AnnotationArrow) As GH_GetterResult
       Dim gs As New Input.Custom.GetString
-      gs.SetDefaultString(Instances.ActiveRhinoDoc.Linetypes.CurrentLinetype.Name)
       gs.SetCommandPrompt(String.Format("{0} Name", TypeName))
       gs.AcceptNothing(True)
 
