@@ -150,9 +150,10 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
 
         Dim obj_id As Guid = Guid.Empty
         If goo IsNot Nothing Then
-          goo.BakeGeometry(doc, att, obj_id)
-          obj_ids.Add(obj_id)
-          count += 1
+          If goo.BakeGeometry(doc, att, obj_id) Then
+            obj_ids.Add(obj_id)
+            count += 1
+          End If
         End If
       Next
     End Sub
