@@ -138,11 +138,12 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
             ' Reset for every item so each bake starts from Guid.Empty.
             Dim objectId As Guid = Guid.Empty
             If dimension IsNot Nothing Then
-              ' One id is appended for every non-null item, taken as BakeGeometry left it; the
-              ' outcome of the call is not checked here, unlike in Param_Leader.
-              dimension.BakeGeometry(doc, att, objectId)
-              obj_ids.Add(objectId)
-              n_bake += 1
+              ' One id is appended for every item that BakeGeometry reports as added to the
+              ' document, as in Param_Leader.
+              If dimension.BakeGeometry(doc, att, objectId) Then
+                obj_ids.Add(objectId)
+                n_bake += 1
+              End If
             End If
           End If
         Next
