@@ -52,10 +52,10 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
       gs.AcceptNothing(True)
       Dim res = gs.Get
       If (res = GetResult.String) Then
-        ' The input is converted with CInt and only 0 to 9 inclusive is accepted. That number is
+        ' The input is parsed as an integer and only 0 to 9 inclusive is accepted. That number is
         ' cast straight to ArrowType, so "3" gives the ArrowType whose value is 3.
-        Dim i = CInt(gs.StringResult())
-        If ((i < 0) Or (i > 9)) Then
+        Dim i As Integer
+        If (Not Integer.TryParse(gs.StringResult(), i)) OrElse ((i < 0) Or (i > 9)) Then
           rc = GH_GetterResult.cancel
         Else
           value = CType(CType(i, Rhino.DocObjects.DimensionStyle.ArrowType), GH_AnnotationArrow)
