@@ -241,6 +241,26 @@ Public Class KernelSpecialHostTests
   End Sub
 
   <Fact>
+  Public Sub GeometryPipelineDropsTheObjectsOfARenamedSublayer()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim rails As Integer = host.Layers.AddPath("Site::Rails")
+    host.Objects.AddLine(New Line(0, 0, 0, 10, 0, 0), New ObjectAttributes() With {.LayerIndex = rails})
+
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim pipeline As New GH_GeometryPipeline() With {.TypeFilter = ObjectType.Curve, .LayerFilter = "Site::Rails"}
+    document.AddObject(pipeline, False)
+    document.NewSolution(False)
+    Assert.Single(pipeline.VolatileData.AllData(True))
+
+    ' The renamed layer's full path no longer passes the filter.
+    Dim parent As Guid = host.Layers.FindIndex(rails).ParentLayerId
+    host.Layers.Modify(New Layer() With {.Name = "Posts", .ParentLayerId = parent, .IsVisible = True}, rails, True)
+    document.NewSolution(False)
+    Assert.Empty(pipeline.VolatileData.AllData(True))
+    document.RemoveObject(pipeline, False)
+  End Sub
+
+  <Fact>
   Public Sub GeometryCacheBakesItsDataAndPullsItBack()
     Dim host As RhinoDoc = NewHostDocument()
     Dim document As New GH_Document() With {.Enabled = True}
