@@ -337,7 +337,7 @@ Namespace Grasshopper.Kernel.Special
                   fcrv.PointAt(If(fcrv.IsClosed, fcrv.Domain.T0, fcrv.Domain.Mid)))
       ElseIf TypeOf item Is GH_Surface Then
         Dim form = CType(item, GH_Surface).Value
-        Dim face = form.Faces(0)
+        Dim face = If(form Is Nothing OrElse form.Faces.Count = 0, Nothing, form.Faces(0))
         center = If(face Is Nothing, Point3d.Unset,
                   face.PointAt(If(face.IsClosed(0), face.Domain(0).T0, face.Domain(0).Mid),
                                If(face.IsClosed(1), face.Domain(1).T0, face.Domain(1).Mid)))
