@@ -386,6 +386,7 @@ Namespace Grasshopper.Kernel.Special
         ' Expiring recomputes the output with the new rules.
         ExpireSolution(True)
       End If
+      editor.Dispose()
     End Sub
 
     Protected Overrides Function VolatileDataDescription() As String
