@@ -559,6 +559,7 @@ Namespace Grasshopper.Kernel.Special
 
         ' Limits only widen here. Shrinking is left to ResetLimits when items are removed.
         For i = 0 To values.Length - 1
+          If Double.IsNaN(values(i)) Then Continue For
           m_min = Math.Min(m_min, values(i))
           m_max = Math.Max(m_max, values(i))
         Next
@@ -591,6 +592,7 @@ Namespace Grasshopper.Kernel.Special
 
         For n = 0 To m_data.Count - 1
           For i = 0 To m_data(n).m_data.Length - 1
+            If Double.IsNaN(m_data(n).m_data(i)) Then Continue For
             m_min = Math.Min(m_min, m_data(n).m_data(i))
             m_max = Math.Max(m_max, m_data(n).m_data(i))
           Next
