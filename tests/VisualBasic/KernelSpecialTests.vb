@@ -129,6 +129,19 @@ Public Class KernelSpecialTests
   End Sub
 
   <Fact>
+  Public Sub ValueTrackerTakesItsLimitsFromTheNumbersBesideAnEmptyItem()
+    Dim document As New GH_Document() With {.Enabled = True}
+    Dim source As Param_Number = NumberSource(document, 4, 9)
+    source.PersistentData.Append(Nothing)
+    Dim tracker As New GH_ValueTracker()
+    document.AddObject(tracker, False)
+    tracker.AddSource(source)
+    document.NewSolution(False)
+    Assert.Equal(4.0, tracker.Recording.MinimumValue)
+    Assert.Equal(9.0, tracker.Recording.MaximumValue)
+  End Sub
+
+  <Fact>
   Public Sub SketchKeepsItsStrokesAndStyleThroughTheArchiveAndItsDialog()
     Dim sketch As New GH_Markup()
     sketch.CreateAttributes()
