@@ -142,6 +142,17 @@ Public Class KernelSpecialTests
   End Sub
 
   <Fact>
+  Public Sub LegendPreviewBoxHoldsItsRectangle()
+    Dim legend As New GH_LegendData() With {.Type = GH_LegendType.DiscreteHorizontal, .Bounds3D = New Rectangle3d(Plane.WorldXY, 10, 2)}
+    legend.Names.AddRange({"low", "high"})
+    legend.Colours.AddRange({Color.Blue, Color.Red})
+    Assert.Equal(New Point3d(10, 2, 0), legend.ClippingBox.Max)
+    ' A legend without names shows nothing, so it has no box.
+    Dim empty As New GH_LegendData() With {.Type = GH_LegendType.SmoothVertical, .Bounds3D = New Rectangle3d(Plane.WorldXY, 10, 2)}
+    Assert.False(empty.ClippingBox.IsValid)
+  End Sub
+
+  <Fact>
   Public Sub SketchKeepsItsStrokesAndStyleThroughTheArchiveAndItsDialog()
     Dim sketch As New GH_Markup()
     sketch.CreateAttributes()
