@@ -416,6 +416,7 @@ Namespace Grasshopper.Kernel.Types
       ' The transformed geometry no longer matches the document object, so the reference is
       ' dropped. The value is changed in place and Me is returned.
       ReferenceID = Guid.Empty
+      ClearCaches()
 
       Return Me
     End Function
