@@ -182,7 +182,7 @@ Namespace Grasshopper.Kernel.Types
     ''' </summary>
     <Browsable(False), EditorBrowsable(EditorBrowsableState.Never)>
     Public Function QC_Complex() As Complex Implements IGH_QuickCast.QC_Complex
-      Return If(Me.m_value, New Complex(1.0, 1.0), New Complex(0.0, 0.0))
+      Return If(Me.m_value, New Complex(1.0, 0.0), New Complex(0.0, 0.0))
     End Function
 
     ''' <summary>
