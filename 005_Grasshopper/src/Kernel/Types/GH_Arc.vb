@@ -110,6 +110,7 @@ Namespace Grasshopper.Kernel.Types
       End Get
     End Property
     Public Overrides Function GetBoundingBox(xform As Transform) As BoundingBox
+      If Not IsValid Then Return BoundingBox.Empty
       ' The arc is converted to a NURBS curve so the transformed box is computed on the curve
       ' itself.
       Return m_value.ToNurbsCurve.GetBoundingBox(xform)
