@@ -51,6 +51,7 @@ Namespace Grasshopper.Kernel.Types
       End Get
     End Property
     Public Overrides Function GetBoundingBox(xform As Transform) As BoundingBox
+      If Not IsValid Then Return BoundingBox.Empty
       Return m_value.ToNurbsCurve().GetBoundingBox(xform)
     End Function
     Public Overrides Function ToString() As String
