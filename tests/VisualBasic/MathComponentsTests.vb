@@ -80,6 +80,9 @@ Public Class MathComponentsTests
     Dim mixed As IGH_Component = Solve("{D18DB32B-7099-4eea-85C4-8BA675EE8EC3}", New GH_ComplexNumber(New Complex(1, 1)), New GH_Point(New Rhino.Geometry.Point3d(1, 2, 3)))
     Assert.Empty(Values(mixed, 0))
     Assert.Contains("not defined for [Complex] and [Point]", Messages(mixed, GH_RuntimeMessageLevel.Error))
+    ' True counts as 1 when added to a complex number.
+    Dim boolCpx As IGH_Component = Solve("{D18DB32B-7099-4eea-85C4-8BA675EE8EC3}", New GH_Boolean(True), New GH_ComplexNumber(New Complex(2, 3)))
+    Assert.Equal(New Complex(3, 3), CType(Values(boolCpx, 0).Single(), Complex))
   End Sub
 
   <Fact>
