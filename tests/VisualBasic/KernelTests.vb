@@ -198,6 +198,14 @@ Public Class KernelTests
   End Sub
 
   <Fact>
+  Public Sub MovedTextReportsItsNewBox()
+    Dim text As New GH_TextEntity(Rhino.Geometry.TextEntity.Create("Tag", Rhino.Geometry.Plane.WorldXY, New Rhino.DocObjects.DimensionStyle(), False, 0, 0))
+    Dim before As Rhino.Geometry.BoundingBox = text.Boundingbox
+    text.Transform(Rhino.Geometry.Transform.Translation(10, 0, 0))
+    Assert.Equal(before.Center.X + 10, text.Boundingbox.Center.X, 6)
+  End Sub
+
+  <Fact>
   Public Sub IdOfNoObjectConvertsToNoExtrusion()
     Dim extrusion As Rhino.Geometry.Extrusion = Nothing
     Assert.False(GH_Convert.ToExtrusion(Guid.NewGuid(), extrusion, GH_Conversion.Both))
