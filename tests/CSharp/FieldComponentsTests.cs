@@ -106,13 +106,13 @@ namespace Tests
       Assert.Equal(0.0, t.X, 9);
       Assert.Equal(1 / System.Math.Sqrt(2), t.Y, 9);
 
-      // The spin force turns around the plane's axis, halving every radius/decay: strength 1,
-      // radius 5, decay 2 (the defaults) give 1/4 at distance 5.
+      // The spin force turns clockwise around the plane's axis for a positive strength, halving
+      // every radius/decay: strength 1, radius 5, decay 2 (the defaults) give 1/4 at distance 5.
       doc = new GH_Document { Enabled = true };
       var spin = Place(SpinForce, doc);
       t = TensorAt(doc, spin, new Point3d(5, 0, 0));
       Assert.Equal(0.0, t.X, 9);
-      Assert.Equal(0.25, t.Y, 9);
+      Assert.Equal(-0.25, t.Y, 9);
 
       // A vector force is its chord everywhere inside its bounds, and nothing outside them.
       doc = new GH_Document { Enabled = true };
