@@ -224,6 +224,19 @@ Public Class KernelTests
   End Sub
 
   <Fact>
+  Public Sub BlackColourCastsToFalse()
+    Dim black As IGH_QuickCast = New GH_Colour(System.Drawing.Color.FromArgb(0, 0, 0))
+    Assert.False(black.QC_Bool())
+  End Sub
+
+  <Fact>
+  Public Sub CurveReferringToAPointLoadsNoCurve()
+    Dim host As New Rhino.RhinoDoc()
+    Dim curve As New GH_Curve(host.Objects.AddPoint(New Rhino.Geometry.Point3d(1, 2, 3)))
+    Assert.False(curve.LoadGeometry(host))
+  End Sub
+
+  <Fact>
   Public Sub EmptyBlockInstanceGivesNoPlane()
     Dim plane As Rhino.Geometry.Plane
     Assert.False(GH_Convert.ToPlane(New GH_InstanceReference(), plane, GH_Conversion.Both))
