@@ -639,6 +639,7 @@ Namespace Grasshopper.Kernel.Types
 
           'SubD has no Compute overload and AreaMassProperties needs a Brep.
           Dim mp = AreaMassProperties.Compute(Owner.Value.ToBrep)
+          If mp Is Nothing Then Return String.Format("{0}", Double.NaN)
           ' Abs keeps the reported area positive.
           Return String.Format("{0:0.000} {1}²", System.Math.Abs(mp.Area), GH_Format.RhinoUnitSymbol())
         End Get
@@ -654,6 +655,7 @@ Namespace Grasshopper.Kernel.Types
 
           'SubD has no Compute overload and VolumeMassProperties needs a Brep.
           Dim mp = VolumeMassProperties.Compute(Owner.Value.ToBrep)
+          If mp Is Nothing Then Return String.Format("{0}", Double.NaN)
           Return String.Format("{0:0.000} {1}³", mp.Volume, GH_Format.RhinoUnitSymbol())
         End Get
       End Property
