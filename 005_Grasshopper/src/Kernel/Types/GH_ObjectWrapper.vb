@@ -95,7 +95,7 @@ Namespace Grasshopper.Kernel.Types
       Dim obj As Object = MyBase.ScriptVariable()
       If (obj IsNot Nothing) Then
         Dim info As Type = obj.GetType()
-        Dim method As MethodInfo = info.GetMethod("ShallowDuplicate", BindingFlags.[Public])
+        Dim method As MethodInfo = info.GetMethod("ShallowDuplicate", BindingFlags.[Public] Or BindingFlags.Instance)
         If ((method IsNot Nothing) AndAlso (method.GetParameters().Length = 0)) Then
           Dim dup As Object = method.Invoke(obj, Nothing)
           If (dup IsNot Nothing) Then Return dup
