@@ -333,4 +333,12 @@ Public Class KernelTests
     Dim text As String = GH_ScriptComponentUtilities.ReflectType_VB(0, "TryParse")
     Assert.Contains("  TryParse(ByVal s As String, ByRef result As Int32&) As Boolean", text)
   End Sub
+
+  <Fact>
+  Public Sub MaterialCastsToItsColourText()
+    Dim material As New GH_Material(System.Drawing.Color.Red)
+    Dim text As String = Nothing
+    Assert.True(material.CastTo(text))
+    Assert.Equal(System.Drawing.Color.Red.ToString(), text)
+  End Sub
 End Class
