@@ -341,4 +341,11 @@ Public Class KernelTests
     Assert.True(material.CastTo(text))
     Assert.Equal(System.Drawing.Color.Red.ToString(), text)
   End Sub
+
+  <Fact>
+  Public Sub PredicateOfIntegersCastsToAPredicate()
+    Dim predicate As GH_Predicate = GH_Predicate.Cast(New Predicate(Of Integer)(Function(x) x > 2))
+    Assert.True(predicate.Invoke(3))
+    Assert.False(predicate.Invoke(1))
+  End Sub
 End Class
