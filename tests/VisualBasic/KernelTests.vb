@@ -348,4 +348,12 @@ Public Class KernelTests
     Assert.True(predicate.Invoke(3))
     Assert.False(predicate.Invoke(1))
   End Sub
+
+  <Fact>
+  Public Sub DuplicatedPathIsEditedApartFromItsSource()
+    Dim source As New GH_StructurePath(New GH_Path(1))
+    Dim copy As GH_StructurePath = source.DuplicatePath()
+    Assert.True(copy.CastFrom("{2;3}"))
+    Assert.Equal("{1}", source.Value.ToString())
+  End Sub
 End Class
