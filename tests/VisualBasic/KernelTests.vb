@@ -356,4 +356,13 @@ Public Class KernelTests
     Assert.True(copy.CastFrom("{2;3}"))
     Assert.Equal("{1}", source.Value.ToString())
   End Sub
+
+  <Fact>
+  Public Sub WrappedTreeIsHandedToScriptsAsADuplicate()
+    Dim tree As New GH_Structure(Of GH_Number)()
+    tree.Append(New GH_Number(1), New GH_Path(0))
+    Dim handed As Object = New GH_ObjectWrapper(tree).ScriptVariable()
+    Assert.IsType(Of GH_Structure(Of GH_Number))(handed)
+    Assert.NotSame(tree, handed)
+  End Sub
 End Class
