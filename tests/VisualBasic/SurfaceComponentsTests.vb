@@ -339,4 +339,16 @@ Public Class SurfaceComponentsTests
     Assert.Empty(Values(component, 0))
   End Sub
 
+  <Fact>
+  Public Sub SurfaceValueRefusesManyFacesAndForgetsTheOldFace()
+    Dim srf As New GH_Surface(New PlaneSurface(Plane.WorldXY, New Interval(0, 4), New Interval(0, 4)))
+    Assert.True(srf.IsPointOnFace(3, 3))
+    srf.Value = New PlaneSurface(Plane.WorldXY, New Interval(0, 2), New Interval(0, 2)).ToBrep()
+    Assert.False(srf.IsPointOnFace(3, 3))
+    ' A box has six faces: it is refused and the surface keeps its face.
+    Dim face As Brep = srf.Value
+    Assert.Throws(Of InvalidOperationException)(Sub() srf.Value = New Box(Plane.WorldXY, New Interval(0, 1), New Interval(0, 1), New Interval(0, 1)).ToBrep())
+    Assert.Same(face, srf.Value)
+  End Sub
+
 End Class
