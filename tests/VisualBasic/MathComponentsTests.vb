@@ -212,4 +212,12 @@ Public Class MathComponentsTests
     Assert.Empty(truncate.RuntimeMessages(GH_RuntimeMessageLevel.Error))
     Assert.Equal(New Object() {4.0}, Values(truncate, 0).ToArray())
   End Sub
+
+  <Fact>
+  Public Sub FindSimilarMemberMeasuresVectorsAgainstTheSet()
+    Dim v As Func(Of Double, Double, Double, Object) = Function(x, y, z) New GH_Vector(New Rhino.Geometry.Vector3d(x, y, z))
+    Dim similar As IGH_Component = Solve("{B4D4235F-14FF-4d4e-A29A-B358DCD2BAF4}", v(0, 0, 1), New Object() {v(5, 0, 0), v(0, 0, 2)})
+    Assert.Equal(New Object() {1}, Values(similar, 1).ToArray())
+  End Sub
+
 End Class
