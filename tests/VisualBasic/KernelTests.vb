@@ -365,4 +365,15 @@ Public Class KernelTests
     Assert.IsType(Of GH_Structure(Of GH_Number))(handed)
     Assert.NotSame(tree, handed)
   End Sub
+
+  <Fact>
+  Public Sub TimeEditorKeepsTheDayWithinTheNewMonthAndYear()
+    Dim time As New GH_Time(New Date(2024, 1, 31))
+    Dim proxy As IGH_GooProxy = time.EmitProxy()
+    proxy.GetType().GetProperty("Month").SetValue(proxy, 2)
+    Assert.Equal(New Date(2024, 2, 29), time.Value)
+    proxy.GetType().GetProperty("Year").SetValue(proxy, 2023)
+    Assert.Equal(New Date(2023, 2, 28), time.Value)
+  End Sub
+
 End Class
