@@ -376,4 +376,14 @@ Public Class KernelTests
     Assert.Equal(New Date(2023, 2, 28), time.Value)
   End Sub
 
+  <Fact>
+  Public Sub UndoKeepsNoMoreRecordsThanItsLimit()
+    Dim document As GH_Document = NewDocument()
+    document.UndoServer.MaxRecords = 2
+    For i As Integer = 1 To 3
+      document.UndoUtil.RecordAddObjectEvent("Add " & i, Numbers(document, i))
+    Next
+    Assert.Equal(New String() {"Add 3", "Add 2"}, document.UndoServer.UndoNames.ToArray())
+  End Sub
+
 End Class
