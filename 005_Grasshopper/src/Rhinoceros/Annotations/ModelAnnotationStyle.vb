@@ -554,11 +554,11 @@ Namespace Grasshopper.Rhinoceros.Annotations
           Case DimensionStyle.Field.LeaderTextVerticalAlignment
             target.LeaderTextVerticalAlignment = source.LeaderTextVerticalAlignment
           Case DimensionStyle.Field.LeaderContentAngleStyle
-            target.DimTextAngleType = source.DimTextAngleType
+            target.LeaderContentAngleType = source.LeaderContentAngleType
           Case DimensionStyle.Field.LeaderCurveType
             target.LeaderCurveType = source.LeaderCurveType
           Case DimensionStyle.Field.LeaderContentAngleType
-            target.DimTextAngleType = source.DimTextAngleType
+            target.LeaderContentAngleType = source.LeaderContentAngleType
           Case DimensionStyle.Field.LeaderHasLanding
             target.LeaderHasLanding = source.LeaderHasLanding
           Case DimensionStyle.Field.LeaderLandingLength
