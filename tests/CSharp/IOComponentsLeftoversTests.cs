@@ -33,6 +33,7 @@ namespace Tests
     const string DataOutput = "{DCD23728-8E0E-4241-94B3-7CC3985031DD}";
     const string BlockDefinition = "{eacece94-a2fa-4c51-9461-2baa582bc403}";
     const string BlockInstance = "{6354d626-df14-488d-885d-ed51b2efe97f}";
+    const string AnnotationStyleArrows = "{169fee80-074f-4b6a-9e60-cde26129d10b}";
 
     [Fact]
     public void AnnotationUnitsMergeOverridesAndRejectAnUnknownFormat()
@@ -74,6 +75,18 @@ namespace Tests
       style.OnPingDocument().NewSolution(false);
       Assert.Contains("is not a valid annotation style name", Messages(style, GH_RuntimeMessageLevel.Error));
       Assert.Empty(Values(style, 0));
+    }
+
+    [Fact]
+    public void AnnotationArrowIsTakenByTheLabelItIsShownWith()
+    {
+      var c = PlaceAll(AnnotationStyleArrows);
+      Set(c, Input(c, "Arrow 1"), new GH_String("(Datum Arrow)"));
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      var arrow = (Grasshopper.Rhinoceros.Annotations.AnnotationArrow)Output(c, "Arrow 1");
+      Assert.NotNull(arrow);
+      Assert.Equal(Rhino.DocObjects.DimensionStyle.ArrowType.DatumTriangle, arrow.ArrowType);
     }
 
     [Fact]
