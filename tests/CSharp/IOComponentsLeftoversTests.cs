@@ -90,6 +90,23 @@ namespace Tests
     }
 
     [Fact]
+    public void AnnotationArrowSettingsOfAStyleLeaveTheClippingArrowsItDoesNotOverrideUnset()
+    {
+      var style = new Rhino.DocObjects.DimensionStyle { ParentId = System.Guid.NewGuid() };
+      style.ArrowLength = 3.0;
+      var settings = new Grasshopper.Kernel.Parameters.Param_GenericObject();
+      settings.PersistentData.Append(new Grasshopper.Rhinoceros.Annotations.AnnotationArrowSettings(style));
+      var c = PlaceAll(AnnotationStyleArrows);
+      c.OnPingDocument().AddObject(settings, false);
+      c.Params.Input[Input(c, "Arrow Settings")].AddSource(settings);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      Assert.Equal(3.0, (double)Output(c, "Arrow Size"), 9);
+      Assert.Null(Output(c, "Clipping Arrow 1"));
+      Assert.Null(Output(c, "Clipping Arrow Size"));
+    }
+
+    [Fact]
     public void CentermarkFindsTheCentreOfAnEllipse()
     {
       var ellipse = new Ellipse(new Plane(new Point3d(1, 2, 0), Vector3d.ZAxis), 4, 2);
