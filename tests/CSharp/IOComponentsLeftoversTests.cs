@@ -107,6 +107,15 @@ namespace Tests
     }
 
     [Fact]
+    public void AnnotationSettingsOfDifferentKindsAreUnequal()
+    {
+      var arrows = new Grasshopper.Rhinoceros.Annotations.AnnotationArrowSettings();
+      var leaders = new Grasshopper.Rhinoceros.Annotations.AnnotationLeaderSettings();
+      Assert.False(arrows.Equals(leaders));
+      Assert.False(leaders.Equals(arrows));
+    }
+
+    [Fact]
     public void CentermarkFindsTheCentreOfAnEllipse()
     {
       var ellipse = new Ellipse(new Plane(new Point3d(1, 2, 0), Vector3d.ZAxis), 4, 2);
