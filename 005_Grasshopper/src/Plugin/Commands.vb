@@ -249,12 +249,13 @@ ShowEditorNow:
     Return False
   End Function
   Public Function Run_GrasshopperDeveloperSettings() As Boolean
-    Dim dialog As New GUI.GH_DeveloperSettings
+    Using dialog As New GUI.GH_DeveloperSettings
 
-    Dim owner As IWin32Window = Instances.DocumentEditor
-    If (owner Is Nothing) Then owner = Win32.MainRhinoWindow
+      Dim owner As IWin32Window = Instances.DocumentEditor
+      If (owner Is Nothing) Then owner = Win32.MainRhinoWindow
 
-    Return (dialog.ShowDialog(owner) = DialogResult.OK)
+      Return (dialog.ShowDialog(owner) = DialogResult.OK)
+    End Using
   End Function
   Public Function Run_GrasshopperUnloadPlugin() As Boolean
     Instances.UnloadAllObjects()
@@ -291,7 +292,7 @@ ShowEditorNow:
     Next
 
     Dim summary As New GH_HelpTopicSummary(topics)
-    summary.WriteTopicSummary(path)
+    If (Not summary.WriteTopicSummary(path)) Then Return False
 
     Try
       Dim psi As New ProcessStartInfo()
@@ -377,17 +378,18 @@ ShowEditorNow:
       Dim guids As New List(Of Guid)
 
       If (mode = RunMode.Interactive) Then
-        Dim dlg As New GH_RhAttributesEditor
-        dlg.SetDefaultAttributes()
-        GH_WindowsFormUtil.CenterFormOnCursor(dlg, True)
+        Using dlg As New GH_RhAttributesEditor
+          dlg.SetDefaultAttributes()
+          GH_WindowsFormUtil.CenterFormOnCursor(dlg, True)
 
-        Dim owner As IWin32Window = Instances.DocumentEditor
-        If (owner Is Nothing) Then owner = Win32.MainRhinoWindow
+          Dim owner As IWin32Window = Instances.DocumentEditor
+          If (owner Is Nothing) Then owner = Win32.MainRhinoWindow
 
-        If (dlg.ShowDialog(owner) <> Windows.Forms.DialogResult.OK) Then Return False
+          If (dlg.ShowDialog(owner) <> Windows.Forms.DialogResult.OK) Then Return False
 
-        Dim attribs As Rhino.DocObjects.ObjectAttributes = dlg.GetAttributes()
-        bake.BakeGeometry(doc, attribs, guids)
+          Dim attribs As Rhino.DocObjects.ObjectAttributes = dlg.GetAttributes()
+          bake.BakeGeometry(doc, attribs, guids)
+        End Using
       Else
         bake.BakeGeometry(doc, guids)
       End If
@@ -659,8 +661,10 @@ ShowEditorNow:
         m_html_path = String.Format("{0}.{1}.{2}.htm", m_category, m_subcategory, m_uuid)
         m_html_path = StripInvalidPathChars(m_html_path)
 
-        m_icon_path = String.Format("{0}.{1}.{2}.png", m_category, m_subcategory, m_uuid)
-        m_icon_path = StripInvalidPathChars(m_icon_path)
+        If (obj.Icon_24x24 IsNot Nothing) Then
+          m_icon_path = String.Format("{0}.{1}.{2}.png", m_category, m_subcategory, m_uuid)
+          m_icon_path = StripInvalidPathChars(m_icon_path)
+        End If
 
         Return True
       Catch ex As Exception
