@@ -373,6 +373,7 @@ Namespace Grasshopper.Kernel
                 ' Regenerates the document so the baked objects appear.
                 doc.Views.Redraw()
             End If
+            attribEditor.Dispose()
         End Sub
         ''' <summary>Whether obj previews, answered through IGH_PreviewObject where obj previews there.</summary>
         Friend Shared Function PreviewCapable(ByVal obj As IGH_ActiveObject) As Boolean
