@@ -253,6 +253,25 @@ Public Class GrasshopperPluginCommandsTests
   End Sub
 
   <Fact>
+  Public Sub ExportHelpSummaryShowsOnlyTheIconsThatWereWritten()
+    Dim folder As String = Path.Combine(Path.GetTempPath(), "gh_help_" & Guid.NewGuid().ToString("N"))
+    Directory.CreateDirectory(folder)
+    Dim saved As String = Grasshopper.Instances.Settings.GetValue("Help:ExportFolder", String.Empty)
+    Grasshopper.Instances.Settings.SetValue("Help:ExportFolder", folder)
+    Try
+      Assert.Contains("Command GrasshopperExportHelp: success", RunAnswering(Of Form)("GrasshopperExportHelp", Function(f) f.Text.Contains("Browse"), Sub(dialog) Click(dialog, "OK")))
+      Dim summary As String = File.ReadAllText(Directory.GetFiles(folder, "* Help Summary.htm").Single())
+      ' Components without an icon are listed without an image.
+      For Each image As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(summary, "<img src=""([^""]+\.png)"">")
+        Assert.True(File.Exists(Path.Combine(folder, image.Groups(1).Value)), image.Value)
+      Next
+    Finally
+      Grasshopper.Instances.Settings.SetValue("Help:ExportFolder", saved)
+      Directory.Delete(folder, True)
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub DeveloperSettingsSavesTheLoadingOptionsAndLibraryFolders()
     Dim coff As Boolean = Grasshopper.Instances.Settings.GetValue("Assemblies:COFF", True)
     Dim folders As List(Of String) = Grasshopper.Folders.CustomAssemblyFolders
