@@ -173,6 +173,12 @@ Namespace Grasshopper.Kernel.Types
     Public Overrides Sub ClearCaches()
       If IsReferencedGeometry Then m_value = Box.Unset
 
+      DropMesh()
+    End Sub
+    ''' <summary>
+    ''' Throws the preview mesh away, so the next draw builds it from the current box.
+    ''' </summary>
+    Private Sub DropMesh()
       If (m_mesh IsNot Nothing) Then
         m_mesh.Dispose()
         m_mesh = Nothing
@@ -583,13 +589,7 @@ Namespace Grasshopper.Kernel.Types
         Dim plane As Plane = Owner.m_value.Plane
         plane.Origin = point
         Owner.m_value.Plane = plane
-        DropMesh()
-      End Sub
-      Private Sub DropMesh()
-        If (Owner.m_mesh IsNot Nothing) Then
-          Owner.m_mesh.Dispose()
-          Owner.m_mesh = Nothing
-        End If
+        Owner.DropMesh()
       End Sub
 
       <Category("Geometry")> _
@@ -606,7 +606,7 @@ Namespace Grasshopper.Kernel.Types
         Dim plane As Plane = Owner.m_value.Plane
         plane = GH_PlaneModifier.Set_X(plane, vector)
         Owner.m_value.Plane = plane
-        DropMesh()
+        Owner.DropMesh()
       End Sub
 
       <Category("Geometry")> _
@@ -623,7 +623,7 @@ Namespace Grasshopper.Kernel.Types
         Dim plane As Plane = Owner.m_value.Plane
         plane = GH_PlaneModifier.Set_Y(plane, vector)
         Owner.m_value.Plane = plane
-        DropMesh()
+        Owner.DropMesh()
       End Sub
 
       <Category("Geometry")> _
@@ -640,7 +640,7 @@ Namespace Grasshopper.Kernel.Types
         Dim plane As Plane = Owner.m_value.Plane
         plane = GH_PlaneModifier.Set_Z(plane, vector)
         Owner.m_value.Plane = plane
-        DropMesh()
+        Owner.DropMesh()
       End Sub
 
       <Category("Dimensions")> _
@@ -656,7 +656,7 @@ Namespace Grasshopper.Kernel.Types
       End Property
       Private Sub W_Changed(ByVal sender As GH_Interval_Wrapper, ByVal int As Interval)
         Owner.m_value.X = int
-        DropMesh()
+        Owner.DropMesh()
       End Sub
 
       <Category("Dimensions")> _
@@ -672,7 +672,7 @@ Namespace Grasshopper.Kernel.Types
       End Property
       Private Sub D_Changed(ByVal sender As GH_Interval_Wrapper, ByVal int As Interval)
         Owner.m_value.Y = int
-        DropMesh()
+        Owner.DropMesh()
       End Sub
 
       <Category("Dimensions")> _
@@ -688,7 +688,7 @@ Namespace Grasshopper.Kernel.Types
       End Property
       Private Sub H_Changed(ByVal sender As GH_Interval_Wrapper, ByVal int As Interval)
         Owner.m_value.Z = int
-        DropMesh()
+        Owner.DropMesh()
       End Sub
       #End Region
     End Class
