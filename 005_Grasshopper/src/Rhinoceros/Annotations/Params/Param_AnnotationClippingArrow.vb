@@ -53,7 +53,8 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
       If result = Rhino.Input.GetResult.[String] Then
         ' For example, "3" becomes ClippingArrowType 3, then a ClippingArrow. Values outside 0 to
         ' 9 cancel.
-        Dim num = CInt(_value.StringResult())
+        Dim num As Integer
+        If Not Integer.TryParse(_value.StringResult(), num) Then Return GH_GetterResult.cancel
         If num < 0 Or num > 9 Then
           Return GH_GetterResult.cancel
         End If
