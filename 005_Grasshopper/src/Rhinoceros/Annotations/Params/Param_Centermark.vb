@@ -135,11 +135,12 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
             ' Starts at Guid.Empty for each centermark.
             Dim objectId As Guid = Guid.Empty
             If cm IsNot Nothing Then
-              ' Every non-null centermark adds one id, whatever BakeGeometry left in objectId; the
-              ' call's result is not checked, as it is in Param_Leader.
-              cm.BakeGeometry(doc, att, objectId)
-              obj_ids.Add(objectId)
-              n_bake += 1
+              ' A centermark adds its id only when BakeGeometry succeeds, as it does in
+              ' Param_Leader.
+              If cm.BakeGeometry(doc, att, objectId) Then
+                obj_ids.Add(objectId)
+                n_bake += 1
+              End If
             End If
           End If
         Next
