@@ -112,6 +112,7 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
       Menu_AppendItem(menu, $"Defaulted {Me.GetType().Name}, add the Set Date-Time Format component")
 
       ' A handler on the item's DoubleClick opens the list of format examples.
+      item.DoubleClickEnabled = True
       AddHandler item.DoubleClick, Sub(sender, e) Menu_SelectionDialogue(sender, e)
 
     End Sub
