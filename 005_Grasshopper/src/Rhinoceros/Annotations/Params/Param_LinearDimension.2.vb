@@ -146,9 +146,10 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
 
           Dim bakedId As Guid = Guid.Empty
           If linearDimensionGoo IsNot Nothing Then
-            linearDimensionGoo.BakeGeometry(doc, att, bakedId)
-            obj_ids.Add(bakedId)
-            count += 1
+            If linearDimensionGoo.BakeGeometry(doc, att, bakedId) Then
+              obj_ids.Add(bakedId)
+              count += 1
+            End If
           End If
         Next
       End If
