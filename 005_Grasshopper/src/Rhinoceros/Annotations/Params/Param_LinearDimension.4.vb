@@ -43,14 +43,15 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
       Return New GH_LinearDimension
     End Function
     Protected Overrides Function PreferredCast(data As Object) As GH_LinearDimension
-      If TypeOf data Is GH_LinearDimension Then Return New GH_LinearDimension(DirectCast(data, LinearDimension))
+      If TypeOf data Is LinearDimension Then Return New GH_LinearDimension(DirectCast(data, LinearDimension))
       Return Nothing
     End Function
 
     Protected Overrides Function Prompt_Singular(ByRef value As GH_LinearDimension) As GH_GetterResult
       ' Wraps the dimension returned by the single-pick getter.
-      value = New GH_LinearDimension(DirectCast(Getters.GH_DimensionGetter.GetDimension().Value, LinearDimension))
-      If value Is Nothing Then Return GH_GetterResult.cancel
+      Dim picked = Getters.GH_DimensionGetter.GetDimension()
+      If picked Is Nothing Then Return GH_GetterResult.cancel
+      value = New GH_LinearDimension(DirectCast(picked.Value, LinearDimension))
       Return GH_GetterResult.success
     End Function
 
