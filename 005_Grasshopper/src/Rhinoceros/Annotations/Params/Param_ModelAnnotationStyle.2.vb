@@ -64,8 +64,8 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
     ''' Casts the volatile data of a particular index to this instance's data type.(used internally)
     ''' </summary>
     Protected Overrides Function PreferredCast(data As Object) As ModelAnnotationStyle
-      ' Ignores data and always returns a default ModelAnnotationStyle.
-      Return New ModelAnnotationStyle()
+      ' Defers to the base casting so incoming data is preserved.
+      Return MyBase.PreferredCast(data)
     End Function
 
 #End Region
