@@ -43,21 +43,25 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
       Return New GH_OrdinateDimension
     End Function
     Protected Overrides Function PreferredCast(data As Object) As GH_OrdinateDimension
-      If TypeOf data Is GH_OrdinateDimension Then Return New GH_OrdinateDimension(DirectCast(data, OrdinateDimension))
+      If TypeOf data Is GH_OrdinateDimension Then Return DirectCast(data, GH_OrdinateDimension)
+      If TypeOf data Is OrdinateDimension Then Return New GH_OrdinateDimension(DirectCast(data, OrdinateDimension))
       Return Nothing
     End Function
 
     Protected Overrides Function Prompt_Singular(ByRef value As GH_OrdinateDimension) As GH_GetterResult
       ' Wraps the dimension returned by the single-pick getter.
-      value = New GH_OrdinateDimension(DirectCast(Getters.GH_DimensionGetter.GetDimension().Value, OrdinateDimension))
-      If value Is Nothing Then Return GH_GetterResult.cancel
+      Dim dimension = Getters.GH_DimensionGetter.GetDimension()
+      If dimension Is Nothing OrElse Not TypeOf dimension.Value Is OrdinateDimension Then Return GH_GetterResult.cancel
+      value = New GH_OrdinateDimension(DirectCast(dimension.Value, OrdinateDimension))
       Return GH_GetterResult.success
     End Function
 
     Protected Overrides Function Prompt_Plural(ByRef values As List(Of GH_OrdinateDimension)) As GH_GetterResult
       ' Every picked dimension is wrapped. An empty pick cancels, so an empty collection is never
       ' stored.
-      values = Getters.GH_DimensionGetter.GetDimensions().Select(Function(x) New GH_OrdinateDimension(DirectCast(x.Value, OrdinateDimension))).ToList()
+      Dim dimensions = Getters.GH_DimensionGetter.GetDimensions()
+      If dimensions Is Nothing Then Return GH_GetterResult.cancel
+      values = dimensions.Where(Function(x) x IsNot Nothing AndAlso TypeOf x.Value Is OrdinateDimension).Select(Function(x) New GH_OrdinateDimension(DirectCast(x.Value, OrdinateDimension))).ToList()
       If values Is Nothing OrElse values.Count = 0 Then Return GH_GetterResult.cancel
       Return GH_GetterResult.success
     End Function
