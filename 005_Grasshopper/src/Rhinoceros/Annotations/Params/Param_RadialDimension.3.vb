@@ -43,13 +43,15 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
       Return New GH_RadialDimension
     End Function
     Protected Overrides Function PreferredCast(data As Object) As GH_RadialDimension
-      If TypeOf data Is GH_RadialDimension Then Return New GH_RadialDimension(DirectCast(data, RadialDimension))
+      If TypeOf data Is GH_RadialDimension Then Return DirectCast(data, GH_RadialDimension)
       Return Nothing
     End Function
 
     Protected Overrides Function Prompt_Singular(ByRef value As GH_RadialDimension) As GH_GetterResult
       ' Wraps the dimension returned by the single-pick getter.
-      value = New GH_RadialDimension(DirectCast(Getters.GH_DimensionGetter.GetDimension().Value, RadialDimension))
+      Dim picked = Getters.GH_DimensionGetter.GetDimension()
+      If picked Is Nothing Then Return GH_GetterResult.cancel
+      value = New GH_RadialDimension(DirectCast(picked.Value, RadialDimension))
       If value Is Nothing Then Return GH_GetterResult.cancel
       Return GH_GetterResult.success
     End Function
@@ -137,11 +139,12 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
         Dim annotation = DirectCast(iter, GH_RadialDimension)
         Dim unique_id = Guid.Empty
         If annotation IsNot Nothing Then
-          ' The id filled in by the bake is added to obj_ids, one per non-null item, in tree
+          ' The id filled in by the bake is added to obj_ids, one per successfully baked item, in tree
           ' order.
-          annotation.BakeGeometry(doc, att, unique_id)
-          obj_ids.Add(unique_id)
-          count += 1
+          If annotation.BakeGeometry(doc, att, unique_id) Then
+            obj_ids.Add(unique_id)
+            count += 1
+          End If
         End If
       Next
     End Sub
