@@ -139,7 +139,7 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
 
       Dim count As Integer = 0
 
-      ' Null entries are skipped. Every other entry appends one id to obj_ids, in data order.
+      ' Null entries and failed bakes are skipped. Every other entry appends one id to obj_ids, in data order.
       For Each value As Object In m_data
         If value Is Nothing Then
           Continue For
@@ -148,13 +148,13 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
         ' CType throws if an entry is not a GH_RadialDimension.
         Dim dimension As GH_RadialDimension = CType(value, GH_RadialDimension)
 
-        ' The id starts as Guid.Empty. It is appended with whatever value BakeGeometry leaves in
-        ' it.
+        ' The id starts as Guid.Empty. It is appended only when BakeGeometry reports success.
         Dim objectId As Guid = Guid.Empty
         If dimension IsNot Nothing Then
-          dimension.BakeGeometry(doc, att, objectId)
-          obj_ids.Add(objectId)
-          count += 1
+          If dimension.BakeGeometry(doc, att, objectId) Then
+            obj_ids.Add(objectId)
+            count += 1
+          End If
         End If
       Next
     End Sub
