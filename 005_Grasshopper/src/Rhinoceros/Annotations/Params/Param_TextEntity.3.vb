@@ -43,7 +43,7 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
       Return New GH_TextEntity
     End Function
     Protected Overrides Function PreferredCast(data As Object) As GH_TextEntity
-      If TypeOf data Is GH_TextEntity Then Return New GH_TextEntity(DirectCast(data, TextEntity))
+      If TypeOf data Is TextEntity Then Return New GH_TextEntity(DirectCast(data, TextEntity))
       Return Nothing
     End Function
 
