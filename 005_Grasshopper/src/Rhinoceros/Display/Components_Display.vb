@@ -329,7 +329,7 @@ Namespace Grasshopper.Rhinoceros.Display
     Public ReadOnly Property Color As ModelColor?
       Get
         ' Non-object sources report no colour rather than a default one.
-        Return If(Source = Rhino.DocObjects.ObjectColorSource.ColorFromObject, _Value.Color, Nothing)
+        Return If(Source = Rhino.DocObjects.ObjectColorSource.ColorFromObject, CType(_Value.Color, ModelColor?), Nothing)
       End Get
     End Property
 
@@ -488,8 +488,8 @@ Namespace Grasshopper.Rhinoceros.Display
         Dim c = SourceWeight(Me._Source).CompareTo(SourceWeight(other._Source))
         If c <> 0 Then Return c
 
-        ' Ties on source are broken by the stored _Color, not by the Color property.
-        Return _Color.CompareTo(other._Color)
+        ' Ties on source are broken by the Color property, matching Equals.
+        Return Me.Color.CompareTo(other.Color)
       End Function
 
       ''' <summary>
