@@ -188,7 +188,7 @@ Namespace Grasshopper.Rhinoceros.Display
       Dim stops As ColorStop() = New ColorStop(n - 1) {}
       If (n > 0) Then
         For i As Integer = 0 To n - 1
-          stops(i) = New ColorStop() With {.Color = reader.GetDrawingColor("stop_color"), .Position = reader.GetDouble("stop_position")}
+          stops(i) = New ColorStop() With {.Color = reader.GetDrawingColor("stop_color", i), .Position = reader.GetDouble("stop_position", i)}
         Next
       End If
       m_value.SetColorStops(stops)
