@@ -59,6 +59,7 @@ Namespace Grasshopper.Rhinoceros.Display
       ' carried over unchanged.
       If m_value IsNot Nothing Then m_value = DirectCast(m_value.Duplicate, DetailView)
       m_ref_guid = other.m_ref_guid
+      If other.m_objref IsNot Nothing Then m_objref = New ObjRef(other.m_objref)
     End Sub
 
     'Implement IGH_GeometricGooWithObjRef interface
