@@ -240,6 +240,9 @@ Namespace Grasshopper.Rhinoceros.Display
               Return False
             End If
             targetView = context.Target.Views.Find(modelContent.Id.Value)
+            If targetView IsNot Nothing AndAlso targetView.MainViewport.ViewportType <> Rhino.Display.ViewportType.StandardModelingViewport Then
+              targetView = Nothing
+            End If
 
           Else
             ' Otherwise, search by name...
