@@ -168,6 +168,7 @@ Namespace Grasshopper.Rhinoceros.Display
     ''' ignores the title.
     ''' </summary>
     Public Overrides Function GetHashCode() As Integer
+      If Me.Value Is Nothing Then Return 0
       Return CInt(CombineHash(CombineHash(CombineHash(CombineHash(CombineHash(CombineHash(CombineHash(CombineHash(CombineHash(CombineHash(CombineHash(CombineHash(CombineHash(
               1861411795L, GetHashCode(Me.Value.CameraLocation)), GetHashCode(Me.Value.CameraDirection)), GetHashCode(Me.Value.CameraUp)),
               Me.Value.IsParallelProjection.GetHashCode()), Me.Value.IsPerspectiveProjection.GetHashCode()), Me.Value.IsTwoPointPerspectiveProjection.GetHashCode()),
@@ -361,7 +362,7 @@ Namespace Grasshopper.Rhinoceros.Display
 
             m_value.SetFrustumNearFar(h, h + dist_clip.Length)
           Else
-            m_value.SetFrustumNearFar(dist_clip.T0, dist_clip.T1)
+            m_value.SetFrustumNearFar(Math.Max(dist_clip.T0, m_value.PerspectiveMinNearDist), dist_clip.T1)
           End If
       End Select
 
@@ -404,7 +405,7 @@ Namespace Grasshopper.Rhinoceros.Display
     Public Function Transform(xform As Rhino.Geometry.Transform) As IGH_GeometricGoo Implements Types.IGH_GeometricGoo.Transform
       ' Changes this instance in place and returns it. Title and reference are cleared because the
       ' view no longer matches the document object it came from.
-      If Not Me.Value.IsValid OrElse Not Me.Value.TransformCamera(xform) Then Return Nothing
+      If Me.Value Is Nothing OrElse Not Me.Value.IsValid OrElse Not Me.Value.TransformCamera(xform) Then Return Nothing
       m_title = String.Empty
       m_ref_guid = Guid.Empty
       Return Me
@@ -429,7 +430,7 @@ Namespace Grasshopper.Rhinoceros.Display
       If Me.Value Is Nothing Then Return False
       Dim x As Object
 
-      If GetType(ViewportInfo).IsAssignableFrom(GetType(Q)) Then
+      If GetType(Q).IsAssignableFrom(GetType(ViewportInfo)) Then
         ' Hands out the internal ViewportInfo itself, not a copy, so changes through the target
         ' affect this goo.
         x = Value
@@ -559,7 +560,7 @@ Namespace Grasshopper.Rhinoceros.Display
         If vp.SetFrustum(rc.X.T0, rc.X.T1, rc.Y.T0, rc.Y.T1, rh, rh + ra) Then
           ' The screen port is 1000 pixels wide and its height follows the frustum aspect. Returns
           ' Nothing when SetFrustum rejects the extents.
-          vp.SetScreenPort(0, 1000, 0, CInt(1000 * vp.FrustumAspect), 0, 1)
+          vp.SetScreenPort(0, 1000, 0, CInt(1000 / vp.FrustumAspect), 0, 1)
           Return New GH_ModelView(vp)
         End If
       End If
@@ -665,6 +666,7 @@ Namespace Grasshopper.Rhinoceros.Display
       vport.SetViewProjection(Me.Value, False)
 
       Dim vinfo = New ViewInfo(vport)
+      vport.Dispose()
       Dim index = doc.NamedViews.Add(vinfo)
 
       ' Returns the id of the newly added named view; success requires a non-empty id.
