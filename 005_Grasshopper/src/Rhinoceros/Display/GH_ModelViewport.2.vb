@@ -270,7 +270,7 @@ Namespace Grasshopper.Rhinoceros.Display
         Dim key As String = Nothing
         Return IsContentTracked(content, key)
       End Function
-      Protected Function IsContentTracked(content As RhinoView, key As String) As Boolean
+      Protected Function IsContentTracked(content As RhinoView, ByRef key As String) As Boolean
         Return TryGetKey(content, key)
       End Function
       Protected Sub TrackContent(content As RhinoView, key As String)
