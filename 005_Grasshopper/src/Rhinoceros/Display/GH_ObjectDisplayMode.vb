@@ -152,12 +152,17 @@ Namespace Grasshopper.Rhinoceros.Display
 
       End If
 
-      ' Any other source, Nothing included, resets to Source 0 with no Value. The cast still
-      ' reports success and never reaches the base class.
-      Attribs = New Attributes With {.Source = 0,
-        .Value = Nothing
-      }
-      Return True
+      ' Nothing resets to Source 0 with no Value. Any other source goes to the base class.
+      If source Is Nothing Then
+
+        Attribs = New Attributes With {.Source = 0,
+          .Value = Nothing
+        }
+        Return True
+
+      End If
+
+      Return MyBase.CastFrom(source)
 
     End Function
 
