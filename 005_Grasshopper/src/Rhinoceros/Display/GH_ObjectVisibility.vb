@@ -157,7 +157,7 @@ Namespace Grasshopper.Rhinoceros.Display
       End Function
 
       Public Overrides Function Equals(other As Object) As Boolean
-        Return Equals(If(TypeOf other Is Attributes, DirectCast(other, Attributes), Nothing))
+        Return TypeOf other Is Attributes AndAlso Equals(DirectCast(other, Attributes))
       End Function
 
       Public Overloads Function Equals(other As Attributes) As Boolean
