@@ -251,11 +251,11 @@ Namespace Grasshopper.Rhinoceros.Display
         Dim key As String = Nothing
         Return IsContentTracked(content, key)
       End Function
-      Protected Function IsContentTracked(content As RhinoPageView, key As String) As Boolean
+      Protected Function IsContentTracked(content As RhinoPageView, <Out> ByRef key As String) As Boolean
         Return TryGetKey(content, key)
       End Function
       Protected Sub TrackContent(content As RhinoPageView, key As String)
-        Super.DocumentTracker.TryAddContent(content, key)
+        MyBase.DocumentTracker.TryAddContent(content, key)
       End Sub
 
 #End Region
