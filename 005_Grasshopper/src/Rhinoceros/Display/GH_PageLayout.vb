@@ -437,8 +437,22 @@ Namespace Grasshopper.Rhinoceros.Display
     End Sub
 
     Public Sub New(other As GH_DisplayColorGradient)
-      MyBase.New(other.Value)
+      MyBase.New(CopyGradient(other.Value))
     End Sub
+
+    Private Shared Function CopyGradient(source As ColorGradient) As ColorGradient
+      If source Is Nothing Then
+        Return Nothing
+      End If
+      Dim copy As New ColorGradient With {
+        .GradientType = source.GradientType,
+        .Repeat = source.Repeat,
+        .StartPoint = source.StartPoint,
+        .EndPoint = source.EndPoint
+      }
+      copy.SetColorStops(source.GetColorStops())
+      Return copy
+    End Function
 #End Region
 
 #Region " CASTING RULES "
@@ -582,8 +596,8 @@ Namespace Grasshopper.Rhinoceros.Display
       If GetType(GUI.Gradient.GH_Gradient).IsAssignableFrom(source.[GetType]()) Then
         Dim grad As GUI.Gradient.GH_Gradient = CType(source, GUI.Gradient.GH_Gradient)
 
-        Dim stops(0 To grad.GripCount) As ColorStop
-        For i As Integer = 0 To grad.GripCount
+        Dim stops(0 To grad.GripCount - 1) As ColorStop
+        For i As Integer = 0 To grad.GripCount - 1
           Dim g As GUI.Gradient.GH_Grip = grad(i)
           stops(i) = New ColorStop(g.ColourLeft, g.Parameter)
         Next
