@@ -258,7 +258,7 @@ Namespace Grasshopper.Rhinoceros.Display
 
     Public ReadOnly Property Color As ModelColor?
       Get
-        Return CType(If(Source = ItemColorSource.ColorFromMaterial, _Value.Color, Nothing), ModelColor?)
+        Return If(Source = ItemColorSource.ColorFromMaterial, CType(_Value.Color, ModelColor?), Nothing)
       End Get
     End Property
 

@@ -491,13 +491,13 @@ namespace IOComponents.Rhinoceros.Drafting
 
           if (boundaryColor != null)
           {
-            info.hatch.BoundaryColor = boundaryColor.Color.Value;
+            info.hatch.BoundaryColor = boundaryColor.Color ?? Color.Empty;
             info.hatch.BoundaryColorSource = boundaryColor.Source;
           }
 
           if (boundaryPlotColor != null)
           {
-            info.hatch.BoundaryPlotColor = boundaryPlotColor.Color.Value;
+            info.hatch.BoundaryPlotColor = boundaryPlotColor.Color ?? Color.Empty;
             info.hatch.BoundaryPlotColorSource = boundaryPlotColor.Source;
           }
 
