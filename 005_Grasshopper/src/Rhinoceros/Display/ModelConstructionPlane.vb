@@ -561,7 +561,7 @@ Namespace Grasshopper.Rhinoceros.Display
     Private ReadOnly Property ClippingBox As BoundingBox Implements Kernel.IGH_PreviewData.ClippingBox
       Get
         If Not IsValid Then Return BoundingBox.Unset
-        Return New BoundingBox(m_plane.Value.Origin, m_plane.Value.Origin)
+        Return IGH_GeometricGoo_Boundingbox
       End Get
     End Property
 
