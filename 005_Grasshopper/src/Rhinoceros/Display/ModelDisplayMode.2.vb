@@ -219,11 +219,13 @@ Namespace Grasshopper.Rhinoceros.Display
     ''' <param name="doc">Document containing the display mode</param>
     ''' <param name="att">Ignored parameter</param>
     ''' <param name="obj_guid">This value will be populated with the copied display mode Id</param>
-    ''' <returns>Always True</returns>
+    ''' <returns>True when the display mode was found and copied</returns>
     Private Function IGH_BakeAwareData_BakeGeometry(doc As RhinoDoc, att As Rhino.DocObjects.ObjectAttributes, ByRef obj_guid As Guid) As Boolean Implements IGH_BakeAwareData.BakeGeometry
-      ' The source mode is found by Attribs.Name, not by the reference id. The stored name must
-      ' therefore match a mode's name.
+      ' The source mode is found by Attribs.Name first, then by the reference id when no mode
+      ' matches that name.
       Dim originalDisplayMode As DisplayModeDescription = DisplayModeDescription.FindByName(Attribs.Name)
+      If originalDisplayMode Is Nothing Then originalDisplayMode = DisplayModeDescription.GetDisplayMode(If(Attribs.reference?.Id, Guid.Empty))
+      If originalDisplayMode Is Nothing Then Return False
       'The following method copies a display mode and returns the GUID of the new display mode.
       obj_guid = DisplayModeDescription.CopyDisplayMode(originalDisplayMode.Id, originalDisplayMode.EnglishName)
       Return True
