@@ -8,20 +8,20 @@ Namespace Grasshopper.Rhinoceros.Display
   ''' <summary>Named construction plane</summary>
   <TypeName("Named CPlane")>
   <TypeDescription("Named Construction Plane")>
-  Public NotInheritable Class ModelNamedConstructionPlane
+  Partial Public NotInheritable Class ModelNamedConstructionPlane
     Inherits ModelContent
     Implements IGH_BakeAwareData
 
 #Region "NESTED"
 
     ''' <summary>Constant model reference data</summary>
-    Public Class Attributes
+    Partial Public Class Attributes
       Inherits ModelContent.Attributes
 
     End Class
 
     ''' <summary>Constant enabler for <see cref="ModelNamedConstructionPlane"/> class</summary>
-    Friend NotInheritable Class ModelContentEnabler
+    Partial Friend NotInheritable Class ModelContentEnabler
       Inherits ModelContent.ModelContentEnabler(Of ModelNamedConstructionPlane, ConstructionPlane)
 
     End Class
