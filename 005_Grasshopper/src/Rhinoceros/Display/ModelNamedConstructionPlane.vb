@@ -289,6 +289,7 @@ Namespace Grasshopper.Rhinoceros.Display
           index = context.Target.NamedConstructionPlanes.Add( cplane )
           ' A negative index from Add means the table rejected the plane, so the push fails.
           If index < 0 Then Return False
+          content = context.Target.NamedConstructionPlanes(index)
           ' Cleared after a successful add so the Primary branch below cannot add the same plane a
           ' second time.
           addDbContent = False
