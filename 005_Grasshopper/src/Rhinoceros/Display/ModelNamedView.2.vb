@@ -100,8 +100,8 @@ Namespace Grasshopper.Rhinoceros.Display
           ' FindByName returns a negative index when no view has that name.
           If index >= 0 Then nview = RhDoc.NamedViews(index)
         End If
-        ' The ViewInfo widens through the operator below, so a missing view yields an empty
-        ' ModelNamedView rather than Nothing.
+        ' A found ViewInfo widens through the operator below; a missing view yields Nothing.
+        If nview Is Nothing Then Return Nothing
         Return nview
       End Function
 
@@ -200,9 +200,9 @@ Namespace Grasshopper.Rhinoceros.Display
       ' comes first.
       Dim originalNamedView As ViewInfo = (From nview In doc.NamedViews Where nview?.Name = Attribs.Name).FirstOrDefault()
       ' Nothing is copied; obj_guid receives the existing view's viewport id. It becomes
-      ' Guid.Empty when no view matches, and True is still returned.
+      ' Guid.Empty when no view matches, and False is then returned.
       obj_guid = If(originalNamedView?.Viewport.Id, Guid.Empty)
-      Return True
+      Return originalNamedView IsNot Nothing
     End Function
 
     Friend Overrides Sub GetReferences(references As ISet(Of ModelContentId))
