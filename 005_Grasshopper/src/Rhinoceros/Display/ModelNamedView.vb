@@ -251,8 +251,6 @@ Namespace Grasshopper.Rhinoceros.Display
 
       Friend Shared Function From(viewInfo As ViewInfo, Optional document As RhinoDoc = Nothing) As Attributes
         If viewInfo Is Nothing Then Return Nothing
-        ' Views without a NamedViewId are not treated as named views.
-        If viewInfo.NamedViewId = Guid.Empty Then Return Nothing
 
         Dim instance = New Attributes()
 
@@ -357,9 +355,11 @@ Namespace Grasshopper.Rhinoceros.Display
         'When no instance was found and the user is permitted to add new data to the document, let's time-travel.
         If info Is Nothing AndAlso context.Permisions.HasFlag(PushContentPermissions.Add) Then
           Dim viewport = New RhinoViewport() With {.Name = CStr(name)}
-          Dim clone = modelContent.View.ToViewportInfo
-          ' The target location is recomputed only when the source view has no valid target point.
-          viewport.SetViewProjection(clone, Not clone.TargetPoint.IsValid)
+          If modelContent.View IsNot Nothing Then
+            Dim clone = modelContent.View.ToViewportInfo
+            ' The target location is recomputed only when the source view has no valid target point.
+            viewport.SetViewProjection(clone, Not clone.TargetPoint.IsValid)
+          End If
           Dim viewInfo = New ViewInfo(viewport)
 
           'If we fail to add the named view, let's get outta here.
