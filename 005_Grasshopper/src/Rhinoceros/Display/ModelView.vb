@@ -155,6 +155,11 @@ Namespace Grasshopper.Rhinoceros.Display
     Private Shared Function ToPoint4d(ByVal plane As Plane) As Point4d
       Return ToPoint4d(plane.GetPlaneEquation())
     End Function
+    Private Shared Function FrustumPlaneEquals(ByVal a As Plane, ByVal b As Plane) As Boolean
+      Dim p = ToPoint4d(a), q = ToPoint4d(b)
+      Return Math.Abs(p.X - q.X) <= ZeroTolerance AndAlso Math.Abs(p.Y - q.Y) <= ZeroTolerance AndAlso
+             Math.Abs(p.Z - q.Z) <= ZeroTolerance AndAlso Math.Abs(p.W - q.W) <= ZeroTolerance
+    End Function
 
     Private Overloads Shared Function Equals(ByVal x As ViewportInfo, ByVal y As ViewportInfo) As Boolean
       ' Cheap flag checks run before the tolerance comparisons.
@@ -185,6 +190,10 @@ Namespace Grasshopper.Rhinoceros.Display
       If Not x.CameraX.EpsilonEquals(y.CameraX, ZeroTolerance) Then Return False
       If Not x.CameraY.EpsilonEquals(y.CameraY, ZeroTolerance) Then Return False
       If Not ToPoint3d(x.GetViewScale()).EpsilonEquals(ToPoint3d(y.GetViewScale()), ZeroTolerance) Then Return False
+      If Not FrustumPlaneEquals(x.FrustumLeftPlane, y.FrustumLeftPlane) Then Return False
+      If Not FrustumPlaneEquals(x.FrustumRightPlane, y.FrustumRightPlane) Then Return False
+      If Not FrustumPlaneEquals(x.FrustumBottomPlane, y.FrustumBottomPlane) Then Return False
+      If Not FrustumPlaneEquals(x.FrustumTopPlane, y.FrustumTopPlane) Then Return False
       Return True
     End Function
 
@@ -461,7 +470,8 @@ Namespace Grasshopper.Rhinoceros.Display
             m_vport.SetFrustumNearFar(num, num + depth.Length)
             Return True
           End If
-          m_vport.SetFrustumNearFar(depth.T0, depth.T1)
+          depth.T0 = Math.Max(depth.T0, m_vport.PerspectiveMinNearDist)
+          Return m_vport.SetFrustumNearFar(depth.T0, depth.T1)
       End Select
       Return True
     End Function
@@ -533,7 +543,7 @@ Namespace Grasshopper.Rhinoceros.Display
       If Not IsValid Then Return False
 
       ' ViewportInfo targets receive a copy, so callers cannot change this view's camera.
-      If GetType(ViewportInfo).IsAssignableFrom(GetType(Q)) Then
+      If GetType(Q).IsAssignableFrom(GetType(ViewportInfo)) Then
         target = CType(CType(ToViewportInfo(), Object), Q)
         Return True
       End If
@@ -622,6 +632,9 @@ Namespace Grasshopper.Rhinoceros.Display
         End If
       End If
 
+      Dim model_view As ModelView = TryCast(data, ModelView)
+      If model_view IsNot Nothing Then Return New ModelView(model_view)
+
       Dim goo As IGH_Goo = TryCast(data, IGH_Goo)
       If goo IsNot Nothing Then
         If TypeOf goo Is IGH_GeometricGoo OrElse TypeOf goo Is GH_Guid Then
@@ -653,8 +666,8 @@ Namespace Grasshopper.Rhinoceros.Display
         rectVport.SetCameraUp(rectPlane.YAxis)
         rectVport.TargetPoint = rectPlane.Origin - rectPlane.ZAxis * (0.5 * diag)
         If rectVport.SetFrustum(rect3d.X.T0, rect3d.X.T1, rect3d.Y.T0, rect3d.Y.T1, dist, dist + diag) Then
-          ' The port is 1000 wide and 1000 × FrustumAspect high.
-          Call rectVport.SetScreenPort(0, 1000, 0, CInt(1000.0 * rectVport.FrustumAspect), 0, 1)
+          ' The port is 1000 wide and 1000 / FrustumAspect high.
+          Call rectVport.SetScreenPort(0, 1000, 0, CInt(1000.0 / rectVport.FrustumAspect), 0, 1)
           Return New ModelView(rectVport)
         End If
         ' When SetFrustum rejects the values, no view is produced.
@@ -774,6 +787,7 @@ Namespace Grasshopper.Rhinoceros.Display
       Dim view As New ViewInfo(rvport)
 
       Dim view_id = doc.NamedViews.Add(view)
+      rvport.Dispose()
       ' NamedViews.Add returns an index, and the new view's id is read back through it.
       obj_guid = doc.NamedViews(view_id).NamedViewId
 
