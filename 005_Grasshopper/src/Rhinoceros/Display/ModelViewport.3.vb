@@ -461,11 +461,11 @@ Namespace Grasshopper.Rhinoceros.Display
 
 
       ''' <summary>
-      ''' The base type has no concrete data. Subclasses override this to build their own viewport
+      ''' The base type builds a base viewport value. Subclasses override this to build their own viewport
       ''' type.
       ''' </summary>
       Public Overrides Function ToModelData() As ModelData
-        Return Nothing
+        Return New ModelViewport(Me)
       End Function
 
 
