@@ -237,8 +237,8 @@ Namespace Grasshopper.Rhinoceros.Display
             End If
           End If
         End If
-        ' Purge always clears the tracking string, whether or not it parsed.
-        If action.HasFlag(TrackingAction.Purge) Then
+        ' Delete clears the tracking string.
+        If action.HasFlag(TrackingAction.Delete) Then
           SubTrackContent(content, Nothing)
         End If
       End Sub
@@ -278,7 +278,7 @@ Namespace Grasshopper.Rhinoceros.Display
           Dim displayModeId As Guid? = Me.DisplayMode?.RuntimeId(RhinoDoc.ActiveDoc)
           Dim desc As Rhino.Display.DisplayModeDescription = DisplayModeDescription.GetDisplayMode(If(displayModeId, Guid.Empty))
           ' Real-time display modes are captured with the Rendered mode instead.
-          If desc.DisplayAttributes.RealtimeDisplayId <> Guid.Empty Then desc = DisplayModeDescription.GetDisplayMode(DisplayModeDescription.RenderedId)
+          If desc IsNot Nothing AndAlso desc.DisplayAttributes.RealtimeDisplayId <> Guid.Empty Then desc = DisplayModeDescription.GetDisplayMode(DisplayModeDescription.RenderedId)
           ' This falls back to Shaded when no description was found.
           vpf.DisplayMode = If(desc, DisplayModeDescription.GetDisplayMode(DisplayModeDescription.ShadedId))
           Using vi As ViewportInfo = Me.View.ToViewportInfo
