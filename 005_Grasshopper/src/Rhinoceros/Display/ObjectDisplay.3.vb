@@ -163,7 +163,7 @@ Namespace Grasshopper.Rhinoceros.Display
 
       Public Overrides Function Equals(<AllowNull> ByVal other As Object) As Boolean
 
-        Return Equals(If(TypeOf other Is Attributes, DirectCast(other, Attributes), Nothing))
+        Return TypeOf other Is Attributes AndAlso Equals(DirectCast(other, Attributes))
       End Function
 
       Public Overloads Function Equals(<AllowNull> ByVal other As Attributes) As Boolean
@@ -393,8 +393,8 @@ Namespace Grasshopper.Rhinoceros.Display
       Get
 
         Dim result = If(Me.Source = Rhino.DocObjects.ObjectColorSource.ColorFromObject,
-                        _Value.Color,
-                        Nothing)
+                        CType(_Value.Color, ModelColor?),
+                        CType(Nothing, ModelColor?))
         Return result
       End Get
     End Property
