@@ -213,7 +213,8 @@ Namespace Grasshopper.Rhinoceros.Display
         Return True
       End If
       If GetType(T).IsAssignableFrom(GetType(ModelDisplayMode)) Then
-        ' This returns True even when Mode is Nothing, in which case target ends up Nothing.
+        ' This returns False when Mode is Nothing, like the other branches with unset values.
+        If Mode Is Nothing Then Return False
         target = CType(DirectCast(Mode, Object), T)
         Return True
       End If
@@ -303,7 +304,8 @@ Namespace Grasshopper.Rhinoceros.Display
 
       ''' <inheritdoc/>
       Public Overrides Function Equals(other As Object) As Boolean
-        Return Equals(If(TypeOf other Is Attributes, DirectCast(other, Attributes), New Attributes()))
+        If Not TypeOf other Is Attributes Then Return False
+        Return Equals(DirectCast(other, Attributes))
       End Function
 
       ''' <summary>
