@@ -74,7 +74,7 @@ Namespace Grasshopper.Rhinoceros.Display
     Public ReadOnly Property Color As ModelColor?
       Get
         ' Only a by-object source yields a colour, and every other source gives Nothing.
-        Return If(Source = ObjectColorSource.ColorFromObject, _Value.Color, Nothing)
+        Return If(Source = ObjectColorSource.ColorFromObject, New ModelColor?(_Value.Color), Nothing)
       End Get
     End Property
 
@@ -372,10 +372,10 @@ Namespace Grasshopper.Rhinoceros.Display
       ''' <returns>If this instance is less that, equal to, or greater than <paramref name="other"/>.</returns>
       Public Function CompareTo(other As Value) As Integer
         ' Sources sort by layer, then parent, then material, then everything else. Ties are broken
-        ' by the stored colour field.
+        ' by the Color property, matching Equals.
         Dim diff As Integer = Me.SourceOrder().CompareTo(other.SourceOrder())
         If diff <> 0 Then Return diff
-        Return Me._Color.CompareTo(other._Color)
+        Return Me.Color.CompareTo(other.Color)
       End Function
 
       Private Function SourceOrder() As Integer
