@@ -25,7 +25,7 @@ Namespace Grasshopper.Rhinoceros.Display
           StructuralComparisons.StructuralEqualityComparer.GetHashCode(_Viewport)
       End Function
       Public Overloads Overrides Function Equals(other As Object) As Boolean
-        Return Equals(If(TypeOf other Is Attributes, DirectCast(other, Attributes), New Attributes))
+        Return TypeOf other Is Attributes AndAlso Equals(DirectCast(other, Attributes))
       End Function
       Public Overloads Function Equals(other As Attributes) As Boolean
         Return StructuralComparisons.StructuralEqualityComparer.Equals(_Hidden, other._Hidden) AndAlso
@@ -189,6 +189,7 @@ Namespace Grasshopper.Rhinoceros.Display
         Dim nullable = CType(source, Attributes?)
         Return If(nullable IsNot Nothing, nullable.Value, New Attributes)
       End If
+      If source Is Nothing Then Return Nothing
       If GetType(GH_Boolean).IsAssignableFrom(source.GetType) Then
         ' A boolean input is read as visibility, so True gives Hidden = False. Locked and Viewport
         ' stay unset.
