@@ -142,6 +142,7 @@ Namespace Grasshopper.Rhinoceros.Display
     End Function
 
     Public Shared Shadows Function Cast(source As Object) As ObjectVisibility
+      If source Is Nothing Then Return Nothing
       If TypeOf source Is Attributes? Then
         Dim value = DirectCast(source, Attributes?)
         Return CType(If(value, New Attributes()), ObjectVisibility)
@@ -218,7 +219,7 @@ Namespace Grasshopper.Rhinoceros.Display
       End Function
 
       Public Overrides Function Equals(other As Object) As Boolean
-        Return Equals(If(TypeOf other Is Attributes, DirectCast(other, Attributes), New Attributes()))
+        Return TypeOf other Is Attributes AndAlso Equals(DirectCast(other, Attributes))
       End Function
 
       Public Overloads Function Equals(other As Attributes) As Boolean
