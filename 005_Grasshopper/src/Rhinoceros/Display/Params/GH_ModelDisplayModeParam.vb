@@ -409,7 +409,7 @@ Namespace Grasshopper.Rhinoceros.Display.Params
       listBox.Items.Clear()
       Dim doc As RhinoDoc = Instances.ActiveRhinoDoc
       ' doc is non-null here, because the menu item is built only when a document is open.
-      For Each item In doc.Views
+      For Each item In doc.Views.GetStandardRhinoViews()
         Dim p = New GH_ModelStandardViewport(doc, item.MainViewport.Id)
         p.PullContent()
         listBox.Items.Add(p)
