@@ -217,6 +217,7 @@ Namespace Grasshopper.Rhinoceros.Display.Params
         ' The combo box mirrors the stored source only when there is exactly one item. With zero
         ' or several items it shows By Layer.
         If (Me.PersistentData.Count() = 1) Then
+          Me.comboBoxSource = Me.PersistentData.DataItem(New GH_Path(0), 0).Source
           Select Case Me.PersistentData.DataItem(New GH_Path(0), 0).Source
             Case ObjectColorSource.ColorFromLayer
               c.SelectedIndex = 0
@@ -254,6 +255,9 @@ Namespace Grasshopper.Rhinoceros.Display.Params
         Dim col As Drawing.Color = Drawing.Color.FromArgb(255, 0, 0)
         If (Me.PersistentData.Count() > 0 AndAlso Me.PersistentData.DataItem(New GH_Path(0), 0).Source = ObjectColorSource.ColorFromObject) Then
           Dim c_val As Drawing.Color = Me.PersistentData.DataItem(New GH_Path(0), 0).Value
+          RemoveHandler Me.colorPicker.ColourChanged, AddressOf ColorPicker_ColorChanged
+          Me.colorPicker.Colour = c_val
+          AddHandler Me.colorPicker.ColourChanged, AddressOf ColorPicker_ColorChanged
         End If
 
         Me.colorPicker.Font = menu.Font
