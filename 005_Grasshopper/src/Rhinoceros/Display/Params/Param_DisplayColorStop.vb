@@ -110,13 +110,23 @@ Namespace Grasshopper.Rhinoceros.Display.Params
                 Dim grip As GH_Grip = presetItem.Gradient(index)
                 PersistentData.Append(New Display.DisplayColorStop(New Rhino.Display.ColorStop(grip.ColourLeft, grip.Parameter)))
                 If grip.Type = GH_GripType.Discontinuous Then
-                    PersistentData.Append(New Display.DisplayColorStop(New Rhino.Display.ColorStop(grip.ColourRight, grip.Parameter + Single.Epsilon)))
+                    PersistentData.Append(New Display.DisplayColorStop(New Rhino.Display.ColorStop(grip.ColourRight, NextPosition(grip.Parameter))))
                 End If
                 index += 1
             Loop
             OnObjectChanged(GH_ObjectEventType.PersistentData)
             ExpireSolution(True)
         End Sub
+
+        ''' <summary>
+        ''' Returns the smallest position that lies just above the given one.
+        ''' </summary>
+        Private Shared Function NextPosition(value As Double) As Double
+            If value = 0.0 Then Return Single.Epsilon
+            Dim bits As Long = BitConverter.DoubleToInt64Bits(value)
+            If value > 0.0 Then Return BitConverter.Int64BitsToDouble(bits + 1)
+            Return BitConverter.Int64BitsToDouble(bits - 1)
+        End Function
 
         Protected Overrides Sub Menu_AppendManageCollection(menu As ToolStripDropDown)
         End Sub
