@@ -367,7 +367,7 @@ Namespace Grasshopper.Rhinoceros.Display.Params
             Else
                 ' When the id doesn't resolve to a viewport, viewport and cplane are Nothing and
                 ' the comparison below is made against Nothing.
-                Dim viewport As ModelViewport = DirectCast(ModelContent.FromId(document, id), ModelViewport)
+                Dim viewport As ModelViewport = TryCast(ModelContent.FromId(document, id), ModelViewport)
                 Dim cplane As ModelConstructionPlane = viewport?.ConstructionPlane
                 For Each branch In m_data.Branches
                     For i = 0 To branch.Count - 1
@@ -400,6 +400,7 @@ Namespace Grasshopper.Rhinoceros.Display.Params
                 self.ExpirePreview(False)
                 self.ClearRuntimeMessages()
                 ClearRuntimeMessages()
+                If change.HasFlag(GH_RemoteIdChange.Deleted) Then AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, $"A referenced {TypeName} was deleted.")
                 For Each recipient In Recipients
                     recipient.ExpireSolution(False)
                 Next
