@@ -60,7 +60,7 @@ Public NotInheritable Class Param_ModelStandardViewport
 
         ' The active view's name is offered as the default only when that view is a standard
         ' viewport.
-        If Instances.ActiveRhinoDoc.Views.ActiveView.MainViewport.ViewportType = ViewportType.StandardViewport Then
+        If Instances.ActiveRhinoDoc.Views.ActiveView.MainViewport.ViewportType = ViewportType.StandardModelingViewport Then
             gs.SetDefaultString(doc.Views.ActiveView.MainViewport.Name)
             gs.AcceptNothing(True)
         End If
