@@ -99,7 +99,7 @@ Namespace Grasshopper.Rhinoceros.Display.Params
             End If
 
             ' In the four-part form alpha comes first: "128,255,0,0" is half-transparent red.
-            If (str.Length = 4 AndAlso Byte.TryParse(str(0), r) AndAlso Byte.TryParse(str(1), g) AndAlso Byte.TryParse(str(2), b) AndAlso Byte.TryParse(str(3), a)) Then
+            If (str.Length = 4 AndAlso Byte.TryParse(str(0), a) AndAlso Byte.TryParse(str(1), r) AndAlso Byte.TryParse(str(2), g) AndAlso Byte.TryParse(str(3), b)) Then
               value = New ObjectDisplayColor(CType(ModelColor.FromArgb(a, r, g, b), ObjectDisplayColor.Value))
               Return GH_GetterResult.success
             End If
