@@ -19,7 +19,8 @@ Namespace Grasshopper.Rhinoceros.Display.Params
 #Region "Instance"
     ''' <summary>
     ''' Last source picked in the combo box. It is kept across menu openings and decides whether the
-    ''' custom picker starts out visible. It is not read back from the stored data.
+    ''' custom picker starts out visible. When the menu opens on a single stored value, it is
+    ''' synced to that value's source.
     ''' </summary>
     Private comboBoxSource As ObjectColorSource = ObjectColorSource.ColorFromLayer
     ''' <summary>
@@ -188,6 +189,7 @@ Namespace Grasshopper.Rhinoceros.Display.Params
         ' The initial index is set before the handler is attached below. Otherwise opening the
         ' menu would fire SelectedIndexChanged and rewrite the stored data.
         If PersistentData.Count = 1 Then
+          If goo IsNot Nothing Then Me.comboBoxSource = goo.Source
           If goo?.Source = ObjectColorSource.ColorFromLayer Then
             selectionSource.SelectedIndex = 0
           ElseIf goo?.Source = ObjectColorSource.ColorFromParent Then
@@ -228,10 +230,10 @@ Namespace Grasshopper.Rhinoceros.Display.Params
         Grasshopper.Kernel.GH_DocumentObject.Menu_AppendCustomItem(menu, sourceTablePanel)
 
         Me.colorPicker.Font = menu.Font
-        ' Visibility follows the last chosen source, not the stored value. The colour is only
-        ' synced when a value exists.
+        ' Visibility follows the current source. The colour is only
+        ' synced when a custom value exists.
         If (Me.comboBoxSource = ObjectColorSource.ColorFromObject) Then
-          If Not (goo Is Nothing) Then
+          If Not (goo Is Nothing) AndAlso goo.Source = ObjectColorSource.ColorFromObject Then
             Me.colorPicker.Colour = CType(goo.Color.Value, Color)
           End If
           Me.colorPicker.Height = Me.colorPicker.DesiredHeight
