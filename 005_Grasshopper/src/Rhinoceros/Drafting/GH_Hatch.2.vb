@@ -135,6 +135,9 @@ Namespace Grasshopper.Rhinoceros.Drafting
         ' A directly assigned hatch no longer stands for a document object, so the reference is
         ' cleared.
         m_value = value
+        m_boundaries = Nothing
+        m_lines = Nothing
+        m_brep = Nothing
         ReferenceID = Guid.Empty
       End Set
     End Property
@@ -213,7 +216,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
         If Value IsNot Nothing AndAlso Boundaries IsNot Nothing AndAlso m_brep Is Nothing Then
           ' Only the first planar brep is kept, built with the active document's absolute
           ' tolerance.
-          m_brep = Brep.CreatePlanarBreps(Boundaries, Instances.ActiveRhinoDoc.ModelAbsoluteTolerance).FirstOrDefault()
+          m_brep = Brep.CreatePlanarBreps(Boundaries, Instances.ActiveRhinoDoc.ModelAbsoluteTolerance)?.FirstOrDefault()
         End If
         Return m_brep
       End Get
@@ -355,6 +358,8 @@ Namespace Grasshopper.Rhinoceros.Drafting
       ' Nothing or cannot be converted to bytes.
       writer.SetGuid("RefID", m_ref_guid)
       If m_pattern IsNot Nothing Then GH_ModelData.Write(writer, "Pattern", m_pattern)
+      If Not m_background_color.IsEmpty Then writer.SetDrawingColor("BackgroundColor", m_background_color)
+      If m_boundary_visible Then writer.SetBoolean("BoundaryVisible", m_boundary_visible)
       If m_value IsNot Nothing Then
         Dim arr As Byte() = GH_Convert.CommonObjectToByteArray(m_value)
         If arr IsNot Nothing Then
@@ -371,7 +376,11 @@ Namespace Grasshopper.Rhinoceros.Drafting
       m_ref_guid = Guid.Empty
       m_value = Nothing
       m_pattern = Nothing
+      m_background_color = Color.Empty
+      m_boundary_visible = False
       m_ref_guid = reader.GetGuid("RefID")
+      If reader.ItemExists("BackgroundColor") Then m_background_color = reader.GetDrawingColor("BackgroundColor")
+      If reader.ItemExists("BoundaryVisible") Then m_boundary_visible = reader.GetBoolean("BoundaryVisible")
 
       GH_ModelData.Read(reader, "Pattern", m_pattern)
 
@@ -450,10 +459,11 @@ Namespace Grasshopper.Rhinoceros.Drafting
         If Not m_background_color.IsEmpty Then
           ' Transparency is the inverse of alpha. A=255 gives 0 (opaque) and A=128 gives about
           ' 0.498.
-          Dim material = New DisplayMaterial(m_background_color, 1.0 - (m_background_color.A / 255.0))
-          If Brep IsNot Nothing Then
-            args.Pipeline.DrawBrepShaded(Brep, material)
-          End If
+          Using material = New DisplayMaterial(m_background_color, 1.0 - (m_background_color.A / 255.0))
+            If Brep IsNot Nothing Then
+              args.Pipeline.DrawBrepShaded(Brep, material)
+            End If
+          End Using
         End If
 
         If m_boundary_visible AndAlso Boundaries IsNot Nothing Then
