@@ -297,7 +297,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
       Get
         If Value IsNot Nothing AndAlso Boundaries IsNot Nothing AndAlso m_brep Is Nothing Then
           ' If brep creation fails the field stays Nothing, and the next call tries again.
-          m_brep = Rhino.Geometry.Brep.CreatePlanarBreps(Boundaries, Instances.ActiveRhinoDoc.ModelAbsoluteTolerance).FirstOrDefault()
+          m_brep = Rhino.Geometry.Brep.CreatePlanarBreps(Boundaries, Instances.ActiveRhinoDoc.ModelAbsoluteTolerance)?.FirstOrDefault()
         End If
         Return Me.m_brep
       End Get
@@ -324,7 +324,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
         End If
 
         m_value = hatch
-        m_pattern = CType(doc.HatchPatterns(m_value.PatternIndex), GH_ModelHatchPattern)
+        m_pattern = CType(obj.Document.HatchPatterns(m_value.PatternIndex), GH_ModelHatchPattern)
         Return True
       Else
         Return IsGeometryLoaded
@@ -346,6 +346,9 @@ Namespace Grasshopper.Rhinoceros.Drafting
       End If
 
       m_value.Transform(xform)
+      Me.m_boundaries = Nothing
+      Me.m_lines = Nothing
+      Me.m_brep = Nothing
       ReferenceID = Guid.Empty
       Return Me
     End Function
@@ -356,6 +359,9 @@ Namespace Grasshopper.Rhinoceros.Drafting
       ' A morph can bend the hatch in any way, so it is always made deformable first.
       m_value.MakeDeformable()
       xmorph.Morph(m_value)
+      Me.m_boundaries = Nothing
+      Me.m_lines = Nothing
+      Me.m_brep = Nothing
       ReferenceID = Guid.Empty
       Return Me
 
