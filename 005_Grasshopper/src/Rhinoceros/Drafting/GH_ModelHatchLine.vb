@@ -153,7 +153,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
         Return e.GetHashCode(Angle) Xor e.GetHashCode(Base) Xor e.GetHashCode(Offset) Xor e.GetHashCode(Segments)
       End Function
       Public Overrides Function Equals(other As Object) As Boolean
-        Return Equals(CType(If(TypeOf other Is Attributes, other, Nothing), Attributes))
+        Return TypeOf other Is Attributes AndAlso Equals(DirectCast(other, Attributes))
       End Function
       Public Overloads Function Equals(other As Attributes) As Boolean
         Dim e As System.Collections.IEqualityComparer = System.Collections.StructuralComparisons.StructuralEqualityComparer
