@@ -365,7 +365,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
           If _modify AndAlso
              Not modelContent.Attribs.Equals(GH_ModelHatchPattern.Attributes.From(_pattern)) Then
 
-            _pattern = modelContent.ToHatchPattern(_pattern)
+            _pattern = If(modelContent.ToHatchPattern(_pattern), _pattern)
             ' ToHatchPattern writes FullName, which may differ from the generated unique name, so
             ' the chosen name has to be set again after it.
             _pattern.Name = _name
