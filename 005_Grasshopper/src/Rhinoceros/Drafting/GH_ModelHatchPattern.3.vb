@@ -207,9 +207,11 @@ Namespace Grasshopper.Rhinoceros.Drafting
       With target
         .FillType = Attribs.FillType
         Dim list As New List(Of Rhino.DocObjects.HatchLine)
-        For Each line In Lines
-          list.Add(line.ToHatchLine())
-        Next
+        If Lines IsNot Nothing Then
+          For Each line In Lines
+            list.Add(line.ToHatchLine())
+          Next
+        End If
         .SetHatchLines(list)
         .SetName(Attribs.Name, False)
       End With
@@ -316,13 +318,12 @@ Namespace Grasshopper.Rhinoceros.Drafting
         Return Me.Equals(TryCast(other, Attributes))
       End Function
       ''' <summary>
-      ''' Two separately built attribute sets are never equal, even when their lines, and so their
-      ''' hashes, match. Only the same instance compares equal.
+      ''' Two attribute sets are equal when their name, fill type and lines match.
       ''' </summary>
       Public Overloads Function Equals(other As Attributes) As Boolean
         If ReferenceEquals(other, Nothing) Then Return False
         If ReferenceEquals(other, Me) Then Return True
-        Return False
+        Return Me.Name = other.Name AndAlso Me.FillType = other.FillType AndAlso StructuralComparisons.StructuralEqualityComparer.Equals(Me.Lines, other.Lines)
       End Function
       Public Overrides Function Clone() As GH_ModelData.Attributes
         Dim target = New Attributes
