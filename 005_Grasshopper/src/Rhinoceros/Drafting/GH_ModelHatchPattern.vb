@@ -424,7 +424,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
           ' Modify is skipped when the attributes already match, so re-pushing unchanged content
           ' leaves the drawing untouched.
           If CanModify AndAlso Not modelContent.Attribs.Equals(CType(result, GH_ModelHatchPattern).Attribs) Then
-            result = modelContent.ToHatchPattern(result)
+            result = If(modelContent.ToHatchPattern(result), result)
             ' ToHatchPattern writes the content's own path as the name, so the looked-up or
             ' suffixed name has to be put back afterwards.
             result.Name = path
