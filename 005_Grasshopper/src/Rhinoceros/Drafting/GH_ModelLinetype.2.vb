@@ -513,7 +513,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
         If index >= 0 Then
           ' Modify runs only when add is set and the attributes differ, so pushing identical
           ' content leaves the document unchanged.
-          If add AndAlso Not modelContent.Attribs.Equals(Attributes.From(linetype)) Then
+          If add AndAlso Not modelContent.Attribs.Equals(Attributes.From(linetype, context.Target)) Then
 
             ' We create a CADObject from the incoming Model Comonent, manually
             ' preserving the Id of the linetype being replaced.
