@@ -233,7 +233,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
     Protected Overrides Function CastFrom(source As Object) As Boolean
       ' A number becomes only the start width. Every other setting is left unset.
       If GetType(GH_Number).IsAssignableFrom(source.GetType()) Or GetType(GH_Integer).IsAssignableFrom(source.GetType()) Then
-        Dim value = CType(source, GH_Number).Value
+        Dim value As Double = If(TypeOf source Is GH_Integer, CType(source, GH_Integer).Value, CType(source, GH_Number).Value)
         Me.Attribs = New Attributes() With {.StartWidth = value}
         Return True
       End If
@@ -605,7 +605,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
         End If
 
         If targetIndex >= 0 Then
-          If hasModificationPermissions Then
+          If hasModificationPermissions AndAlso Not String.IsNullOrWhiteSpace(modelContent.FullName) Then
             targetLinetype = modelContent.ToLinetype(targetLinetype)
             ' ToLinetype sets the name from FullName, so it is set again here to keep the unique
             ' or matched name chosen above.
