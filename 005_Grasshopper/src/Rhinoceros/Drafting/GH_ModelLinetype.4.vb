@@ -167,16 +167,19 @@ Namespace Grasshopper.Rhinoceros.Drafting
       With target
         ' SetSegments needs a document to read the segment lengths in. This headless document
         ' supplies one, adjusted to the stored Units when those are set.
-        Dim doc = RhinoDoc.CreateHeadless(Nothing)
-        If Attribs.Units.HasValue Then
-          doc.AdjustModelUnitSystem(Attribs.Units.Value.ToRhinoUnitSystem(), False)
-        End If
-        Dim list As New List(Of Double)
-        For Each i In Attribs.Segments
-          list.Add(i)
-        Next
-        ' Segments is walked without a null check, so it must be set before this call.
-        .SetSegments(doc, list)
+        Using doc = RhinoDoc.CreateHeadless(Nothing)
+          If Attribs.Units.HasValue Then
+            doc.AdjustModelUnitSystem(Attribs.Units.Value.ToRhinoUnitSystem(), False)
+          End If
+          ' A Nothing Segments leaves the target's segments alone.
+          If Attribs.Segments IsNot Nothing Then
+            Dim list As New List(Of Double)
+            For Each i In Attribs.Segments
+              list.Add(i)
+            Next
+            .SetSegments(doc, list)
+          End If
+        End Using
         If Attribs.CapStyle.HasValue Then
           .CapStyle = Attribs.CapStyle.Value
         End If
