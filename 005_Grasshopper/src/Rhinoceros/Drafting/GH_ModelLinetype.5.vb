@@ -192,7 +192,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
 
     Protected Overrides Function CastFrom(source As Object) As Boolean
       If GetType(GH_Number).IsAssignableFrom(source.GetType()) Or GetType(GH_Integer).IsAssignableFrom(source.GetType()) Then
-        Dim value = DirectCast(source, GH_Number).Value
+        Dim value As Double = If(TypeOf source Is GH_Integer, DirectCast(source, GH_Integer).Value, DirectCast(source, GH_Number).Value)
         ' A number becomes attributes with only StartWidth set. The name and every other field are
         ' left unset.
         Attribs = New Attributes With {.StartWidth = value}
@@ -323,13 +323,13 @@ Namespace Grasshopper.Rhinoceros.Drafting
 
       Public Overrides Function GetHashCode() As Integer
         Return MyBase.GetHashCode() Xor
-          If(Segments Is Nothing, 0, Segments.GetHashCode()) Xor
+          If(Segments Is Nothing, 0, Segments.Length.GetHashCode()) Xor
           If(Not CapStyle.HasValue, 0, CapStyle.GetHashCode()) Xor
           If(Not JoinStyle.HasValue, 0, JoinStyle.GetHashCode()) Xor
           If(Not StartWidth.HasValue, 0, StartWidth.GetHashCode()) Xor
           If(Not EndWidth.HasValue, 0, EndWidth.GetHashCode()) Xor
           If(Units Is Nothing, 0, Units.GetHashCode()) Xor
-          If(TaperPoints Is Nothing, 0, TaperPoints.GetHashCode())
+          If(TaperPoints Is Nothing, 0, TaperPoints.Length.GetHashCode())
       End Function
 
       Public Overloads Overrides Function Equals(other As Object) As Boolean
@@ -351,7 +351,8 @@ Namespace Grasshopper.Rhinoceros.Drafting
             Object.Equals(JoinStyle, other.JoinStyle) AndAlso
             Object.Equals(StartWidth, other.StartWidth) AndAlso
             Object.Equals(EndWidth, other.EndWidth) AndAlso
-            Object.Equals(TaperPoints, other.TaperPoints) AndAlso
+            (ReferenceEquals(TaperPoints, other.TaperPoints) OrElse
+              TaperPoints IsNot Nothing AndAlso other.TaperPoints IsNot Nothing AndAlso TaperPoints.SequenceEqual(other.TaperPoints)) AndAlso
             Object.Equals(Units, other.Units)
         End If
       End Function
@@ -551,7 +552,10 @@ Namespace Grasshopper.Rhinoceros.Drafting
         If contentIndex >= 0 Then
           If modify Then
             'Modify the record. Sub class to do the modification
-            content = modelContent.ToLinetype(content)
+            If String.IsNullOrWhiteSpace(contentName) Then contentName = content.Name
+            Dim namedAttributes = modelContent.ToAttributes()
+            namedAttributes.FullName = contentName
+            content = New GH_ModelLinetype(namedAttributes).ToLinetype(content)
             ' ToLinetype wrote FullName. Reassert the resolved name, which may be a generated
             ' unique one.
             content.Name = contentName
