@@ -588,7 +588,10 @@ Namespace Grasshopper.Rhinoceros.Drafting
 
         ' Update existing linetype
         If index >= 0 AndAlso allowUpdate AndAlso Not modelContent.Attribs.Equals(CType(docLinetype, GH_ModelLinetype).Attribs) Then
-          docLinetype = modelContent.ToLinetype(docLinetype)
+          If String.IsNullOrWhiteSpace(path) Then path = docLinetype.Name
+          Dim pushAttribs = modelContent.ToAttributes()
+          pushAttribs.Path = path
+          docLinetype = New GH_ModelLinetype(pushAttribs).ToLinetype(docLinetype)
           ' ToLinetype names the linetype from Path, so the name is reset to path, which may be
           ' the generated unique name.
           docLinetype.Name = path
