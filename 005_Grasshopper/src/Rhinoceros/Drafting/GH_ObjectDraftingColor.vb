@@ -292,7 +292,7 @@ Public NotInheritable Class GH_ObjectDraftingColor
   ''' </summary>
   Public ReadOnly Property Color() As ModelColor?
     Get
-      Return If(Source = ObjectPlotColorSource.PlotColorFromObject, _Value.Color, Nothing)
+      Return If(Source = ObjectPlotColorSource.PlotColorFromObject, CType(_Value.Color, ModelColor?), Nothing)
     End Get
   End Property
 
