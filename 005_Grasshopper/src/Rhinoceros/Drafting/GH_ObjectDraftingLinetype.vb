@@ -217,7 +217,7 @@ Public NotInheritable Class GH_ObjectDraftingLinetype
     End Function
 
     Public Overrides Function Equals(other As Object) As Boolean
-      Return Me.Equals(If(TypeOf other Is Value, CType(other, Value), Nothing))
+      Return TypeOf other Is Value AndAlso Me.Equals(CType(other, Value))
     End Function
 
     Public Overloads Function Equals(other As Value) As Boolean
