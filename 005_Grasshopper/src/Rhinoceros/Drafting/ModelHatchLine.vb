@@ -183,7 +183,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
           cmp.GetHashCode(Segments)
       End Function
       Public Overrides Function Equals(other As Object) As Boolean
-        Return Equals(If(TypeOf other Is Attributes, DirectCast(other, Attributes), New Attributes()))
+        Return TypeOf other Is Attributes AndAlso Equals(DirectCast(other, Attributes))
       End Function
       Public Overloads Function Equals(other As Attributes) As Boolean
         Dim cmp = StructuralComparisons.StructuralEqualityComparer
