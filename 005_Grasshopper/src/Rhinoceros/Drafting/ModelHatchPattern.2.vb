@@ -464,7 +464,11 @@ Public NotInheritable Class ModelHatchPattern
         ''' </summary>
         Friend Overloads Function Equivalents(other As Attributes, comparer As Equivalence.IEquivalenceComparer) As Boolean Implements Equivalence.IEquivatable(Of Attributes).Equivalents
             If Not MyBase.Equals(TryCast(other, ModelComponentContent.Attributes), comparer) Then Return False
-            If Not _lines.SequenceEqual(other._lines, Function(x, y) x.Equivalents(y, comparer)) Then Return False
+            If _lines.IsDefaultOrEmpty OrElse other._lines.IsDefaultOrEmpty Then
+                If _lines.IsDefaultOrEmpty <> other._lines.IsDefaultOrEmpty Then Return False
+            ElseIf Not _lines.SequenceEqual(other._lines, Function(x, y) x.Equivalents(y, comparer)) Then
+                Return False
+            End If
             If _units IsNot Nothing AndAlso other._units IsNot Nothing AndAlso _units.Value <> other._units.Value Then Return False
             If _scaling IsNot Nothing AndAlso other._scaling IsNot Nothing AndAlso _scaling.Value <> other._scaling.Value Then Return False
             Return True
