@@ -448,7 +448,9 @@ Namespace Grasshopper.Rhinoceros.Drafting
               Dim index As Integer = candidate.Index
               ' Tracked patterns are rebuilt from scratch; untracked ones have the content laid
               ' over them, keeping whatever it leaves unset.
-              candidate = modelContent.ToHatchPattern(If(isTracked, Nothing, candidate)) 'make modelcontent current
+              Dim pushAttributes As Attributes = modelContent.ToAttributes()
+              pushAttributes.Path = candidateName
+              candidate = New ModelHatchPattern(pushAttributes).ToHatchPattern(If(isTracked, Nothing, candidate)) 'make modelcontent current
               ' The name from the context path replaces the one taken from Attribs.
               candidate.Name = candidateName
               If Not context.Target.HatchPatterns.Modify(candidate, index, True) Then Return False
