@@ -180,7 +180,7 @@ Public NotInheritable Class ModelSectionStyle
         ' A Nothing style gives a Nothing result.
         If customStyle Is Nothing Then Return Nothing
         Dim result As New ModelSectionStyle With {
-            ._attribs = Attributes.From(customStyle)
+            ._attribs = Attributes.From(customStyle, document)
         }
         Return result
     End Function
@@ -846,7 +846,7 @@ Public NotInheritable Class ModelSectionStyle
         ''' shared by reference, not duplicated.
         ''' </summary>
         Friend Overrides Function AsFrozen() As ModelContent.Attributes
-            Dim result As New Attributes()
+            Dim result = CType(MemberwiseClone(), Attributes)
             result._backgroundFillMode = _backgroundFillMode
             result._backgroundFillColor = _backgroundFillColor
             result._backgroundFillPrintColor = _backgroundFillPrintColor
