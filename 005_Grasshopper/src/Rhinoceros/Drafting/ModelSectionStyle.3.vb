@@ -637,8 +637,8 @@ Namespace Grasshopper.Rhinoceros.Drafting
         Return obj.SectionStyle?.SectionStyle
       End If
 
-      If source = 3 Then
-        Return StyleFromModelObject(sectioner, Nothing)
+      If source = 3 AndAlso obj IsNot sectioner Then
+        Return StyleFromModelObject(sectioner, sectioner)
       End If
 
       Return Nothing
