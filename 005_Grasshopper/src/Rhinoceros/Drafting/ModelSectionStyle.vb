@@ -470,7 +470,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
             Using tmp = HatchPattern.ToHatchPattern(Nothing, Nothing)
               Dim oldst = graphics.Transform
               Try
-                graphics.TranslateTransform(area.X, area.Y)
+                graphics.TranslateTransform(area.X, area.Bottom)
                 ' Flips Y so the hatch preview geometry, which uses upward Y, maps onto GDI's
                 ' downward Y.
                 graphics.ScaleTransform(1, -1)
