@@ -36,7 +36,7 @@ Public NotInheritable Class ObjectDrafting
     End Function
 
     Public Overrides Function Equals(other As Object) As Boolean
-      Return Me.Equals(If(TypeOf other Is Attributes, DirectCast(other, Attributes), Nothing))
+      Return TypeOf other Is Attributes AndAlso Me.Equals(DirectCast(other, Attributes))
     End Function
 
     Public Overloads Function Equals(other As Attributes) As Boolean
@@ -274,7 +274,7 @@ Public NotInheritable Class ObjectDrafting
 
       Return True
     ElseIf GetType(T).IsAssignableFrom(GetType(GH.Kernel.Types.GH_Number)) Then
-      target = CType(CObj(LineScale), T)
+      target = If(LineScale.HasValue, CType(CObj(New GH.Kernel.Types.GH_Number(LineScale.Value)), T), Nothing)
 
       Return True
     Else
@@ -534,7 +534,7 @@ Public NotInheritable Class ObjectDraftingColor
       ' Parent ranks 2 and sorts before any object colour, which ranks Integer.MaxValue.
       Dim Result = SourceOrder.CompareTo(other.SourceOrder)
 
-      Return If(Result <> 0, Result, _Color.CompareTo(other._Color))
+      Return If(Result <> 0, Result, Color.CompareTo(other.Color))
     End Function
 
     Private Function SourceOrder() As Integer
