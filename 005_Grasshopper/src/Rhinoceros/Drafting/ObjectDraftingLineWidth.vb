@@ -151,7 +151,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
       End Function
 
       Public Overrides Function Equals(other As Object) As Boolean
-        Return Equals(If(TypeOf other Is Value, DirectCast(other, Value), Nothing))
+        Return TypeOf other Is Value AndAlso Equals(DirectCast(other, Value))
       End Function
 
       Public Overloads Function Equals(other As Value) As Boolean
