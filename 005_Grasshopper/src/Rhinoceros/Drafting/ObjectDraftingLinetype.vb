@@ -123,8 +123,8 @@ Namespace Grasshopper.Rhinoceros.Drafting
       End Function
 
       Public Overrides Function Equals(other As Object) As Boolean
-        ' Anything that is not a Value, Nothing included, is compared as the default Value.
-        Return Equals(If(TypeOf other Is Value, DirectCast(other, Value), Nothing))
+        ' Anything that is not a Value, Nothing included, is never equal.
+        Return TypeOf other Is Value AndAlso Equals(DirectCast(other, Value))
       End Function
 
       Public Overloads Function Equals(other As Value) As Boolean
