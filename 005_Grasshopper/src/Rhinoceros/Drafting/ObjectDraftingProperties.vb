@@ -294,10 +294,10 @@ Namespace Grasshopper.Rhinoceros.Drafting
           writer.SetInt32("Source", CInt(Me._Source))
         End If
 
-        ' The linetype is written only for an object source with a linetype that is not None. When
+        ' The linetype is written only for an object source with a linetype stored. When
         ' it is omitted, reading leaves _Linetype as Nothing, which the Linetype property reports
         ' as Continuous.
-        If Me._Source = ObjectLinetypeSource.LinetypeFromObject AndAlso Not Me.Linetype.IsNone Then
+        If Me._Source = ObjectLinetypeSource.LinetypeFromObject AndAlso Me._Linetype IsNot Nothing Then
           ModelData.Write(Of ModelLinetype)(writer, "Linetype", Me._Linetype)
         End If
 
