@@ -46,7 +46,7 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
     End Sub
 
     Protected Overrides Function PreferredCast(ByVal data As Object) As GH_ModelHatchLine
-      Return TryCast(data, GH_ModelHatchLine.Attributes)
+      Return If(TypeOf data Is GH_ModelHatchLine.Attributes, CType(DirectCast(data, GH_ModelHatchLine.Attributes), GH_ModelHatchLine), Nothing)
     End Function
 
     ''' <summary>
