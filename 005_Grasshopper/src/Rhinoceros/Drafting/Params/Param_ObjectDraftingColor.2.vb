@@ -100,7 +100,7 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
                         If input.Length = 3 AndAlso Byte.TryParse(input(0), r) AndAlso Byte.TryParse(input(1), g) AndAlso Byte.TryParse(input(2), b) Then
                             value = New ObjectDraftingColor(CType(ModelColor.FromArgb(r, g, b), ObjectDraftingColor.Value))
                             Return GH_GetterResult.success
-                        ElseIf input.Length = 4 AndAlso Byte.TryParse(input(0), r) AndAlso Byte.TryParse(input(1), g) AndAlso Byte.TryParse(input(2), b) AndAlso Byte.TryParse(input(3), a) Then
+                        ElseIf input.Length = 4 AndAlso Byte.TryParse(input(0), a) AndAlso Byte.TryParse(input(1), r) AndAlso Byte.TryParse(input(2), g) AndAlso Byte.TryParse(input(3), b) Then
                             value = New ObjectDraftingColor(CType(ModelColor.FromArgb(a, r, g, b), ObjectDraftingColor.Value))
                             Return GH_GetterResult.success
                         End If
