@@ -285,6 +285,9 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
           defautColor = abc
         End If
 
+        RemoveHandler colorPicker.ColourChanged, AddressOf ColorPicker_ColorChanged
+        colorPicker.Colour = defautColor
+        AddHandler colorPicker.ColourChanged, AddressOf ColorPicker_ColorChanged
         colorPicker.Font = menu.Font
         ' Visibility follows comboBoxSource, the last choice made in a menu or the editor, not the
         ' stored data.
