@@ -180,6 +180,12 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
             Dim range = dataEditor.GetData(Of GH_Number)()
 
             Dim repl = New GH_Structure(Of GH_ObjectDraftingLineWeight)()
+            For p As Integer = 0 To range.PathCount - 1
+              Dim path = range.Paths(p)
+              For Each num In range.Branches(p)
+                repl.Append(CType(num.Value, GH_ObjectDraftingLineWeight), path)
+              Next
+            Next
 
             values.MergeStructure(repl)
 
