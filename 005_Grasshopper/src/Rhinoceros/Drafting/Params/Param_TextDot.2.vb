@@ -50,7 +50,7 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
     ''' </summary>
     Protected Overrides Function PreferredCast(ByVal data As Object) As GH_TextDot
       If (TypeOf data Is GH_TextDot) Then
-        Return New GH_TextDot(CType(data, Rhino.Geometry.TextDot))
+        Return New GH_TextDot(CType(data, GH_TextDot))
       Else
         Return Nothing
       End If
