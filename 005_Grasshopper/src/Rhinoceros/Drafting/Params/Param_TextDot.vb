@@ -43,6 +43,8 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
 
         Protected Overrides Function PreferredCast(data As Object) As GH_TextDot
             If TypeOf data Is GH_TextDot Then
+                Return New GH_TextDot(CType(data, GH_TextDot))
+            ElseIf TypeOf data Is TextDot Then
                 Return New GH_TextDot(CType(data, TextDot))
             Else
                 Return Nothing
