@@ -61,7 +61,12 @@ Namespace Grasshopper.Rhinoceros
       End Sub
 
       Public Overrides Function GetHashCode() As Integer
-        Return HashCode.Merge((UserText?.Count()).GetHashCode(), UserText, (Me.ContentId).GetHashCode())
+        If UserText Is Nothing Then Return 0
+        Dim hash As Integer = UserText.Count()
+        For index = 0 To UserText.Count() - 1
+          hash = hash Xor UserText.Keys(index).GetHashCode() Xor If(UserText.Values(index), String.Empty).GetHashCode()
+        Next
+        Return hash
       End Function
       Public Overrides Function Equals(other As Object) As Boolean
         Return TypeOf other Is Attributes AndAlso Equals(CType(other, Attributes))
@@ -89,7 +94,9 @@ Namespace Grasshopper.Rhinoceros
       Public Property UserText As New SortedList(Of String, String)
 
       Public Overrides Function Clone() As GH_ModelData.Attributes
-        Return DirectCast(MyBase.Clone(), Attributes)
+        Dim clone = DirectCast(MyBase.Clone(), Attributes)
+        If UserText IsNot Nothing Then clone.UserText = New SortedList(Of String, String)(UserText)
+        Return clone
       End Function
 
       ''' <summary>
