@@ -184,8 +184,8 @@ Namespace Grasshopper.Rhinoceros
       If ReferenceEquals(Me, other) Then
         Return True
       End If
-      ' The type check runs only in debug builds. Release builds compare attributes whatever the
-      ' types.
+      ' Content of different types is never equal, in any build.
+      If Me.GetType() IsNot other.GetType() Then Return False
       Debug.Assert(Me.GetType() Is other.GetType(), $"*** {Me.GetType()} *** = *** {other.GetType()}")
       ' Object.Equals treats two Nothing attributes as equal.
       Return Object.Equals(Attribs, other.Attribs)
@@ -227,7 +227,7 @@ Namespace Grasshopper.Rhinoceros
 #Region "Serialization"
 
     Protected Overrides Function Write(writer As GH_IWriter) As Boolean
-      writer.SetString(NameOf(Attribs), Attribs.ToString)
+      writer.SetString(NameOf(Attribs), If(Attribs?.ToString(), String.Empty))
       Return MyBase.Write(writer)
     End Function
 
