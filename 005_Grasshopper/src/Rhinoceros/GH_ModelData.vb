@@ -725,7 +725,11 @@ Namespace Grasshopper.Rhinoceros
                     If Not GetType(Grasshopper.Kernel.Types.IGH_Goo).IsAssignableFrom(GetType(T)) Then
                         Throw New ArgumentException(String.Format("{0} is not a sealed type and does not implement {1} interface", GetType(T), NameOf(IGH_Goo)), NameOf(serializable))
                     Else
-                        writer.SetString(name, serializable.GetType().FullName)
+                        If index < 0 Then
+                            writer.SetString(name, serializable.GetType().FullName)
+                        Else
+                            writer.SetString(name, index, serializable.GetType().FullName)
+                        End If
                     End If
                 End If
 
@@ -733,7 +737,7 @@ Namespace Grasshopper.Rhinoceros
             Catch ex As Exception
                 DirectCast(writer, GH_IO.Serialization.GH_IChunk).AddMessage(ex.Message, GH_IO.Serialization.GH_Message_Type.[error])
             End Try
-            writer.RemoveChunk(name)
+            If index < 0 Then writer.RemoveChunk(name) Else writer.RemoveChunk(name, index)
             Return False
         End Function
 
@@ -746,7 +750,7 @@ Namespace Grasshopper.Rhinoceros
 
         Protected Friend Shared Sub ReadValue(Of T As {Structure, GH_IO.GH_ISerializable})(reader As GH_IO.Serialization.GH_IReader, name As String, <Out> ByRef serializable As T?)
             Dim value As T = Nothing
-            Dim result = If(Read(reader, name, -1, value), value, Nothing)
+            Dim result = If(Read(reader, name, -1, value), New T?(value), New T?())
             serializable = result
         End Sub
 
@@ -768,7 +772,7 @@ Namespace Grasshopper.Rhinoceros
                             Throw New ArgumentException(String.Format("{0} is not a sealed type and does not implement {1} interface", GetType(T), NameOf(IGH_Goo)), NameOf(serializable))
                         Else
                             Dim _class = String.Empty
-                            _type = If(reader.TryGetString(name, _class), Grasshopper.Kernel.Data.GH_TypeCache.FindGooType(_class), _type)
+                            _type = If(If(index < 0, reader.TryGetString(name, _class), reader.TryGetString(name, index, _class)), Grasshopper.Kernel.Data.GH_TypeCache.FindGooType(_class), _type)
                             If _type Is Nothing Then Throw New ApplicationException(String.Format("Type '{0}' not found.", _class))
                         End If
                     End If
