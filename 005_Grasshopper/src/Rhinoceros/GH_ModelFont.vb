@@ -27,6 +27,7 @@ Public NotInheritable Class GH_ModelFont
   Public Overloads Function Equals(ByVal other As GH_ModelFont) As Boolean Implements IEquatable(Of GH_ModelFont).Equals
     If Object.ReferenceEquals(Me, other) Then Return True
     If other Is Nothing Then Return False
+    If Value Is Nothing OrElse other.Value Is Nothing Then Return Value Is other.Value
     If Value.FamilyName <> other.Value.FamilyName Then Return False
     If Value.Weight <> other.Value.Weight Then Return False
     If Value.Style <> other.Value.Style Then Return False
