@@ -191,7 +191,7 @@ Namespace Grasshopper.Rhinoceros
           Case Rhino.UnitSystem.Meters : Return "m"
           Case Rhino.UnitSystem.Microinches : Return "µin"
           Case Rhino.UnitSystem.Microns : Return "µm"
-          Case Rhino.UnitSystem.Miles : Return "M"
+          Case Rhino.UnitSystem.Miles : Return "mi"
           Case Rhino.UnitSystem.Millimeters : Return "mm"
           Case Rhino.UnitSystem.Mils : Return "mil"
           Case Rhino.UnitSystem.Nanometers : Return "nm"
@@ -402,10 +402,10 @@ Namespace Grasshopper.Rhinoceros
         Dim factor As Double = 1
 
         ' A name and scale are kept only for a custom system the document reports. The stored
-        ' factor is the reciprocal of the reported one, so 4 gives 0.25. Otherwise the plain unit
+        ' factor is the reported meters per unit, so 4 gives 4. Otherwise the plain unit
         ' with a NaN scale is used.
         If base = UnitSystem.CustomUnitSystem AndAlso doc.GetCustomUnitSystem(space = ActiveSpace.ModelSpace, name, factor) Then
-          Me.Attribs = GH_ModelUnitSystem.Attributes.From(base, name, 1 / factor)
+          Me.Attribs = GH_ModelUnitSystem.Attributes.From(base, name, factor)
         Else
           Me.Attribs = GH_ModelUnitSystem.Attributes.From(base, Nothing, Double.NaN)
         End If
