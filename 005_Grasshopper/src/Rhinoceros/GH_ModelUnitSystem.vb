@@ -46,7 +46,8 @@ Namespace Grasshopper.Rhinoceros
                comparer.GetHashCode(Me.MetersPerUnit)
       End Function
       Public Overrides Function Equals(other As Object) As Boolean
-        Return Me.Equals(If(TypeOf other Is Value, DirectCast(other, Value), Nothing))
+        If Not (TypeOf other Is Value) Then Return False
+        Return Me.Equals(DirectCast(other, Value))
       End Function
       ''' <summary>
       ''' StructuralEqualityComparer goes through Object.Equals, which treats NaN as equal to NaN.
@@ -312,7 +313,7 @@ Namespace Grasshopper.Rhinoceros
         Return True
       End Function
       Private Function GH_IO_GH_ISerializable_Read(reader As GH_IO.Serialization.GH_IReader) As Boolean Implements GH_IO.GH_ISerializable.Read
-        GH_ModelData.Read(reader, "Name", Me.Name)
+        GH_ModelData.Read(reader, "Name", _Name)
         Dim space As ActiveSpace? = Nothing
         GH_ModelData.Read(Of ActiveSpace)(reader, "ActiveSpace", space)
         ' Both properties share _System. Assigning Unset to BaseSystem while a space is held
