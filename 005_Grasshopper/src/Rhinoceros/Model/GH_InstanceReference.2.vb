@@ -132,7 +132,7 @@ Namespace Grasshopper.Rhinoceros.Model
         origin.Transform(xform)
         Return New BoundingBox(origin, origin)
       End If
-      Return m_idef.GetBoundingBox(m_value * xform)
+      Return m_idef.GetBoundingBox(xform * m_value)
     End Function
 
     Public Property InstanceDefinition As GH_ModelInstanceDefinition
@@ -444,7 +444,7 @@ Namespace Grasshopper.Rhinoceros.Model
       Try
         args.PushModelTransform(Me.Value)
         For Each obj In objs
-          Dim source As IGH_RenderAwareData = obj
+          Dim source As IGH_RenderAwareData = TryCast(obj, IGH_RenderAwareData)
           If source Is Nothing Then Continue For
 
           source.AppendRenderGeometry(args, material)
