@@ -101,9 +101,9 @@ Namespace Grasshopper.Rhinoceros.Model
     Public Overrides Function GetBoundingBox(xform As Transform) As BoundingBox
       Dim definition = InstanceDefinition
       If definition Is Nothing Then Return BoundingBox.Empty
-      ' RhinoCommon combines transforms from right to left, so Value * xform applies xform before
-      ' Value.
-      Return definition.Value.GetBoundingBox(Value * xform)
+      ' RhinoCommon combines transforms from right to left, so xform * Value applies Value before
+      ' xform.
+      Return definition.Value.GetBoundingBox(xform * Value)
     End Function
 
     ''' <summary>
@@ -297,9 +297,9 @@ Namespace Grasshopper.Rhinoceros.Model
 
 #Region " IGH_PushAwareContentGeometry "
     Private Function GetGeometryContent(context As PushContentContext, <Out> ByRef geometry As Rhino.Geometry.GeometryBase) As Boolean Implements IGH_PushAwareContentGeometry.GetGeometryContent
-      ' Reports success while giving Nothing as the geometry.
+      ' Reports failure and gives Nothing as the geometry.
       geometry = Nothing
-      Return True
+      Return False
     End Function
 #End Region
 
