@@ -262,13 +262,14 @@ Namespace Grasshopper.Rhinoceros.Model
       ' state.
       If Not (IsReferencedGeometry OrElse m_objref IsNot Nothing) Then Return IsGeometryLoaded
       ClearCaches()
-      ' The cached ObjRef wins. Otherwise doc must not be Nothing.
+      ' The cached ObjRef wins. Otherwise doc must not be Nothing. The definition is looked up in
+      ' the document that owns the instance.
       Dim instance = If(m_objref?.Object(), doc.Objects.FindId(ReferenceID))
       If Not (TypeOf instance Is InstanceObject) Then Return False
       Dim geometry = CType(instance.Geometry, InstanceReferenceGeometry)
       If geometry Is Nothing Then Return False
       m_value = CType(geometry, InstanceReferenceGeometry)
-      m_idef = CType(doc.InstanceDefinitions.FindId(geometry.ParentIdefId), GH_ModelInstanceDefinition)
+      m_idef = CType(instance.Document.InstanceDefinitions.FindId(geometry.ParentIdefId), GH_ModelInstanceDefinition)
       Return True
     End Function
 #End Region
@@ -422,6 +423,9 @@ Namespace Grasshopper.Rhinoceros.Model
           ' Box corners and axes appear only for the outermost block and only when the wire
           ' thickness exceeds 1.
           If (Nesting = 1) AndAlso (args.Thickness > 1) Then
+            ' The pushed transform is still active, so the box is taken in block space.
+            bb = idef.ClippingBox
+            bb.Union(Point3d.Origin)
             bb.Inflate(0.1)
             Dim pix As Double = 1
             args.Viewport.GetWorldToScreenScale(New Point3d(xform.M03, xform.M13, xform.M23), pix)
