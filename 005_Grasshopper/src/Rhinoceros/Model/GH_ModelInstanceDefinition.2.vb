@@ -191,9 +191,9 @@ Namespace Grasshopper.Rhinoceros.Model
     Public Function GetBoundingBox(xform As Transform) As BoundingBox Implements IGH_GeometricGoo.GetBoundingBox
       If Objects Is Nothing Then Return BoundingBox.Empty
       ' Entries without geometry add an empty box, which leaves the union unchanged.
-      Dim box As BoundingBox = Nothing
+      Dim box As BoundingBox = BoundingBox.Empty
       For Each _object In Objects
-        box.Union(If(_object.Geometry?.GetBoundingBox(xform), BoundingBox.Empty))
+        box.Union(If(_object?.Geometry?.GetBoundingBox(xform), BoundingBox.Empty))
       Next
       Return box
     End Function
@@ -537,6 +537,7 @@ Namespace Grasshopper.Rhinoceros.Model
           If index < 0 Then Return False
 
           modify = True
+          geometryChanged = True
           definition = context.Target.InstanceDefinitions(index)
           TrackContent(definition, context.TrackingId)
         End If
@@ -565,7 +566,8 @@ Namespace Grasshopper.Rhinoceros.Model
                 End If
               Next
 
-              For i = 0 To modelContent.Objects.Count - 1
+              geometryChanged = geometryChanged OrElse geometry.Count <> definition.ObjectCount
+              For i = 0 To geometry.Count - 1
                 ' Once a difference is known, the remaining objects need not be compared.
                 If geometryChanged Then Exit For
 
