@@ -30,8 +30,8 @@ Namespace Grasshopper.Rhinoceros.Model
     ''' </summary>
     Public ReadOnly Property Objects As IReadOnlyList(Of GH_ModelObject)
       Get
-        ' A fresh Attributes leaves Objects as Nothing. Every member below that iterates it needs
-        ' the array assigned first.
+        ' A fresh Attributes starts with an empty Objects array. Every member below that iterates
+        ' it relies on the array being assigned.
         Return Attribs.Objects
       End Get
     End Property
@@ -170,24 +170,22 @@ Namespace Grasshopper.Rhinoceros.Model
       End Get
     End Property
     Public Function DuplicateGeometry() As IGH_GeometricGoo Implements IGH_GeometricGoo.DuplicateGeometry
-      ' Clone is MemberwiseClone, so the duplicate shares the Objects array with the source.
-      Return New GH_ModelInstanceDefinition(Attribs.Clone)
+      ' Clone is MemberwiseClone, so the objects are duplicated into a new array for the copy.
+      Dim attribs_ As Attributes = DirectCast(Attribs.Clone, Attributes)
+      attribs_.Objects = Array.ConvertAll(Of GH_ModelObject, GH_ModelObject)(attribs_.Objects, Function(modelObject) DirectCast(DirectCast(modelObject, IGH_GeometricGoo).DuplicateGeometry(), GH_ModelObject))
+      Return New GH_ModelInstanceDefinition(attribs_)
     End Function
     Public Function Transform(xform As Transform) As IGH_GeometricGoo Implements IGH_GeometricGoo.Transform
-      ' The clone is shallow. The array and the model objects in it are the same instances the
-      ' source holds.
+      ' The clone is shallow, so each model object is duplicated before it is transformed and
+      ' the results go into a new array.
       Dim attribs_ As Attributes = Attribs.Clone
-      For Each modelObject In attribs_.Objects
-        DirectCast(modelObject.Geometry, IGH_GeometricGoo).Transform(xform)
-      Next
+      attribs_.Objects = Array.ConvertAll(Of GH_ModelObject, GH_ModelObject)(attribs_.Objects, Function(modelObject) DirectCast(DirectCast(modelObject, IGH_GeometricGoo).DuplicateGeometry().Transform(xform), GH_ModelObject))
       Return New GH_ModelInstanceDefinition(attribs_)
     End Function
     Public Function Morph(xmorph As SpaceMorph) As IGH_GeometricGoo Implements IGH_GeometricGoo.Morph
-      ' The clone is shallow here too, so the objects iterated are shared with the source.
+      ' The clone is shallow here too, so each object is duplicated before it is morphed.
       Dim attribs_ As Attributes = DirectCast(Attribs.Clone, GH_ModelInstanceDefinition.Attributes)
-      For Each modelObject In attribs_.Objects
-        DirectCast(modelObject.Geometry, IGH_GeometricGoo).Morph(xmorph)
-      Next
+      attribs_.Objects = Array.ConvertAll(Of GH_ModelObject, GH_ModelObject)(attribs_.Objects, Function(modelObject) DirectCast(DirectCast(modelObject, IGH_GeometricGoo).DuplicateGeometry().Morph(xmorph), GH_ModelObject))
       Return New GH_ModelInstanceDefinition(attribs_)
     End Function
     Public Function LoadGeometry() As Boolean Implements IGH_GeometricGoo.LoadGeometry
@@ -280,7 +278,7 @@ Namespace Grasshopper.Rhinoceros.Model
       End Sub
 
 #Region "Instance Data"
-      Public Property Objects As GH_ModelObject()
+      Public Property Objects As GH_ModelObject() = New GH_ModelObject() {}
       Public Property Url As String
       Public Property UrlDescription As String
       Public Property [FilePath] As String
@@ -299,7 +297,11 @@ Namespace Grasshopper.Rhinoceros.Model
         Return Not ReferenceEquals(other, Nothing) AndAlso TypeOf other Is Attributes AndAlso Equals(DirectCast(other, Attributes))
       End Function
       Public Overloads Function Equals(other As Attributes) As Boolean
-        Return Not ReferenceEquals(other, Nothing) AndAlso MyBase.Equals(other) AndAlso False
+        Return Not ReferenceEquals(other, Nothing) AndAlso MyBase.Equals(other) AndAlso ObjectsEqual(Objects, other.Objects) AndAlso String.Equals(Url, other.Url) AndAlso String.Equals(UrlDescription, other.UrlDescription) AndAlso String.Equals(FilePath, other.FilePath) AndAlso Nullable.Equals(UpdateType, other.UpdateType)
+      End Function
+      Private Shared Function ObjectsEqual(a As GH_ModelObject(), b As GH_ModelObject()) As Boolean
+        If a Is Nothing OrElse b Is Nothing Then Return a Is b
+        Return a.SequenceEqual(b)
       End Function
 #End Region
 
