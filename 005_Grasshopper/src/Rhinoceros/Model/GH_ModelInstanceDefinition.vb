@@ -545,7 +545,7 @@ Namespace Grasshopper.Rhinoceros.Model
                 End If
               Next
               ' Check if object content is modified, assume we have the same objects because of block.Name.
-              hasChanges = Not block.ObjectCount = objects.Count
+              hasChanges = Not block.ObjectCount = geometry.Count
               If Not hasChanges Then
                 Dim objs = block.GetObjects()
                 ' Comparison is by position: the nth pushed object is checked against the nth
