@@ -188,7 +188,14 @@ Namespace Grasshopper.Rhinoceros.Model
         Return Not ReferenceEquals(other, Nothing) AndAlso TypeOf other Is Attributes AndAlso Equals(DirectCast(other, Attributes))
       End Function
       Public Overloads Function Equals(other As Attributes) As Boolean
-        Return Not ReferenceEquals(other, Nothing) AndAlso MyBase.Equals(other) AndAlso False
+        Return Not ReferenceEquals(other, Nothing) AndAlso MyBase.Equals(other) AndAlso
+          Object.Equals(Hidden, other.Hidden) AndAlso
+          Object.Equals(Locked, other.Locked) AndAlso
+          Object.Equals(DisplayColor, other.DisplayColor) AndAlso
+          Object.Equals(DraftingColor, other.DraftingColor) AndAlso
+          Object.Equals(Linetype, other.Linetype) AndAlso
+          Object.Equals(LineWeight, other.LineWeight) AndAlso
+          Object.Equals(Material, other.Material)
       End Function
 #End Region
 
