@@ -776,7 +776,7 @@ Namespace Grasshopper.Rhinoceros.Model
       ' Attributes are only computed after geometry was obtained, so the context attributes stay
       ' unmodified when there is no geometry.
       geometry = If(GH_Convert.ToGeometryBase(Me.Attribs.Geometry)?.DuplicateShallow(),
-                    TryCast(Me.Attribs.Geometry.ScriptVariable(), GeometryBase))
+                    TryCast(Me.Attribs.Geometry?.ScriptVariable(), GeometryBase))
       Return geometry IsNot Nothing AndAlso Me.GetAttributesContent(context)
     End Function
 #End Region
