@@ -91,7 +91,7 @@ Namespace Grasshopper.Rhinoceros.Model
     Protected Overrides ReadOnly Property IsValidWhyNot As String
       Get
         Dim whyNot As String = MyBase.IsValidWhyNot
-        If String.IsNullOrEmpty(whyNot) Then Return whyNot
+        If Not String.IsNullOrEmpty(whyNot) Then Return whyNot
 
         Dim goo As IGH_GeometricGoo = Me.Geometry
         If goo Is Nothing Then Return TypeName & " has no geometry."
@@ -287,6 +287,7 @@ Namespace Grasshopper.Rhinoceros.Model
     ''' Gets a direct ObjRef pointer for this goo.
     ''' </Summary>
     Protected Function GetObjRef() As ObjRef
+      If m_objref IsNot Nothing Then Return New ObjRef(m_objref)
       If ReferenceID <> Guid.Empty Then
         ' The ObjRef is created without a document and carries only the id.
         Return New ObjRef(Nothing, ReferenceID)
@@ -631,7 +632,7 @@ Namespace Grasshopper.Rhinoceros.Model
         Return Me.GetAttributesContent(context) AndAlso revealContent.GetGeometryContent(context, geometryContent)
       End If
 
-      geometryContent = If(GH_Convert.ToGeometryBase(Geometry)?.Duplicate(), TryCast(Geometry.ScriptVariable(), GeometryBase))
+      geometryContent = If(GH_Convert.ToGeometryBase(Geometry)?.Duplicate(), TryCast(Geometry?.ScriptVariable(), GeometryBase))
       If geometryContent IsNot Nothing Then
         Return Me.GetAttributesContent(context)
       End If
