@@ -243,9 +243,9 @@ Namespace Grasshopper.Rhinoceros.Model
     Private Function BakeGeometry(doc As RhinoDoc, att As ObjectAttributes, ByRef obj_guid As Guid) As Boolean Implements IGH_BakeAwareData.BakeGeometry
       ' baking by doc
       Dim bakeableGeometry = TryCast(Geometry, IGH_BakeAwareData)
-      ' Fails when the geometry cannot bake or its bake fails. In that case att is left as the
-      ' caller passed it.
-      If bakeableGeometry Is Nothing OrElse Not bakeableGeometry.BakeGeometry(doc, att, obj_guid) Then Return False
+      ' Fails when the geometry cannot bake, leaving att as the caller passed it, or when its
+      ' bake fails.
+      If bakeableGeometry Is Nothing Then Return False
 
       ' get the instance data
       Dim modelManagement As Boolean = True
@@ -276,8 +276,9 @@ Namespace Grasshopper.Rhinoceros.Model
         att.MaterialSource = display_.ObjectMaterialSource
 
         att.RenderMaterialIndex = display_.ObjectMaterial.Source
-        att.Name = display_.ObjectMaterial.Name
       End If
+
+      If Not bakeableGeometry.BakeGeometry(doc, att, obj_guid) Then Return False
 
       Return True
     End Function
