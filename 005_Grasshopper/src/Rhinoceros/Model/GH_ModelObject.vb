@@ -281,12 +281,13 @@ Namespace Grasshopper.Rhinoceros.Model
         document = If(rhinoObject.Document, document)
         If document Is Nothing Then Throw New InvalidCastException("Input object has no Document")
         Dim objAttributes = rhinoObject.Attributes
+        Dim objFrame = GetObjectFrame(rhinoObject)
         Dim result = New GH_ModelObject.Attributes With {
           .Path = objAttributes.Name,
           .UserText = If(objAttributes.UserStringCount = 0, ModelUserText.Empty, New ModelUserText(objAttributes.GetUserStrings())),
           .Url = objAttributes.Url,
           ._Geometry = GH_Convert.ObjRefToGeometry(New ObjRef(rhinoObject)),
-          .Frame = GetObjectFrame(rhinoObject),
+          .Frame = If(objFrame.IsValid, New Plane?(objFrame), Nothing),
           .Layer = GH_ModelLayer.FromIndex(document, objAttributes.LayerIndex),
           .Visibility = GH_ObjectVisibility.ExtractFrom(objAttributes, document),
           .Display = GH_ObjectDisplay.ExtractFrom(objAttributes),
@@ -477,7 +478,7 @@ Namespace Grasshopper.Rhinoceros.Model
     Protected Overrides ReadOnly Property IsValidWhyNot As String
       Get
         Dim reason = MyBase.IsValidWhyNot
-        If String.IsNullOrEmpty(reason) Then Return reason
+        If Not String.IsNullOrEmpty(reason) Then Return reason
         Dim geo = Me.Attribs.Geometry
         If geo Is Nothing Then Return $"{TypeName} has no geometry."
         Return geo.IsValidWhyNot
