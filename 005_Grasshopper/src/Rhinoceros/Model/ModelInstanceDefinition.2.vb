@@ -499,6 +499,7 @@ Namespace Grasshopper.Rhinoceros.Model
         result.SetKind(ModelComponentKind.InstanceDefinition)
 
         result.Name = instanceDefinition.Name
+        result.Layer = String.Empty
         result.UpdateType = instanceDefinition.UpdateType
 
         result.Objects = instanceDefinition.GetObjects() _
