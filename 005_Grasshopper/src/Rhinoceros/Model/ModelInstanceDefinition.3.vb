@@ -51,12 +51,12 @@ Namespace Grasshopper.Rhinoceros.Model
         Return Rhino.Geometry.BoundingBox.Empty
       Else
         Dim bbox As Rhino.Geometry.BoundingBox = Rhino.Geometry.BoundingBox.Empty
+        Dim xf As Rhino.Geometry.Transform = Nothing
+        If HasModelTransform(Rhino.DocObjects.ActiveSpace.ModelSpace, Grasshopper.Instances.ActiveRhinoDoc, xf) Then xform = xform * xf
         For Each obj As Model.ModelObject In Objects
-          ' The unit scale is applied after the union and scales about the world origin.
+          ' The unit scale is applied to each object before the given transform.
           bbox.Union(obj.GetBoundingBox(xform))
         Next
-        Dim xf As Rhino.Geometry.Transform = Nothing
-        If HasModelTransform(Rhino.DocObjects.ActiveSpace.ModelSpace, Grasshopper.Instances.ActiveRhinoDoc, xf) Then bbox.Transform(xf)
         Return bbox
       End If
     End Function
@@ -237,7 +237,7 @@ Namespace Grasshopper.Rhinoceros.Model
         ' PlaneRadius starts as NaN, which is never equal to any radius. The first access
         ' therefore always builds the lines, and later accesses rebuild them only when the setting
         ' changes.
-        If radius <> PlaneRadius Then : _Plane.Attribs.Objects = PlaneLines(radius) : PlaneRadius = radius : End If
+        If radius <> PlaneRadius Then : _Plane.Attribs.Objects = PlaneLines(radius) : _Plane._ClippingBox = Nothing : PlaneRadius = radius : End If
         Return _Plane
       End Get
     End Property
@@ -340,7 +340,7 @@ Namespace Grasshopper.Rhinoceros.Model
     Private _ClippingBox As Rhino.Geometry.BoundingBox?
     Private ReadOnly Property ClippingBox As Rhino.Geometry.BoundingBox Implements IGH_PreviewData.ClippingBox
       Get
-        ' Computed once per instance on first use, then returned from the cache.
+        ' Computed on first use, then returned from the cache until it is cleared.
         If Not _ClippingBox.HasValue Then
           Dim bbox As Rhino.Geometry.BoundingBox = Rhino.Geometry.BoundingBox.Empty
           If Objects IsNot Nothing Then
@@ -554,6 +554,7 @@ Namespace Grasshopper.Rhinoceros.Model
             ' Definitions baked by this context need strict equivalence before their objects are
             ' left alone; other definitions only need to be alike.
             Dim equivalence = If(baked, EquivalenceComparisons.DefaultEquivalence, EquivalenceComparisons.AlikeEquivalence)
+            If Not modelContent.UserText.IsDefault Then block.SetUserStrings(modelContent.UserText)
             If Not equivalence.Equivalents(modelContent.Attribs.Objects, curr.Attribs.Objects) Then
               If blockObjects IsNot Nothing Then
                 For Each obj In blockObjects
@@ -591,7 +592,6 @@ Namespace Grasshopper.Rhinoceros.Model
                 ' type is Static or unset.
                 undelete = (If(modelContent.UpdateType, InstanceDefinitionUpdateType.Static)) = InstanceDefinitionUpdateType.Static
               End If
-              If Not modelContent.UserText.IsDefault Then block.SetUserStrings(modelContent.UserText)
               If undelete Then
                 If Not context.Target.InstanceDefinitions.ModifyGeometry(block_index, block_geometry, block_attributes) Then Return False
               End If
