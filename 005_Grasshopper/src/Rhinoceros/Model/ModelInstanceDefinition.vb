@@ -274,6 +274,7 @@ Namespace Grasshopper.Rhinoceros.Model
                 ' preview radius setting changes, so every holder of Plane sees the new objects.
                 If radius <> PlaneRadius Then
                     _Plane.Attribs.Objects = PlaneLines(radius)
+                    _Plane._ClippingBox = Nothing
                     PlaneRadius = radius
                 End If
                 Return _Plane
@@ -534,6 +535,8 @@ Namespace Grasshopper.Rhinoceros.Model
                 result.Notes = instanceDefinition.Description
                 result.Url = instanceDefinition.Url
                 result.UrlDescription = instanceDefinition.UrlDescription
+                result.FilePath = If(String.IsNullOrEmpty(instanceDefinition.SourceArchive), Nothing, instanceDefinition.SourceArchive)
+                result.UpdateType = instanceDefinition.UpdateType
 
                 result.Objects = instanceDefinition.GetObjects().Select(Of ModelObject)(Function(x) CType(x, ModelObject)).ToArray()
                 result.Units = New ModelUnitSystem.Value(instanceDefinition.UnitSystem, Nothing)
