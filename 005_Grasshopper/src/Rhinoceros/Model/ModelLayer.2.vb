@@ -467,13 +467,13 @@ Namespace Grasshopper.Rhinoceros.Model
 
         ModelComponentName.StringAppendName(Me.Name, builder)
 
-        If Me.Hidden IsNot Nothing Then
+        If Me.Hidden.GetValueOrDefault() Then
           builder.Append(separator).Append("Hidden")
           If Me.Hidden.Value Then
             builder.Append("("c).Append(If(Me.HiddenOnModel.GetValueOrDefault(), "Model", "")).Append(If(Me.HiddenOnNewDetail.GetValueOrDefault(), "Detail", "")).Append(")")
           End If
         End If
-        If Me.Locked IsNot Nothing Then
+        If Me.Locked.GetValueOrDefault() Then
           builder.Append(separator).Append("Lock")
         End If
         If Me.DisplayColor IsNot Nothing Then
