@@ -634,7 +634,7 @@ Public NotInheritable Class ModelLayer
         Do
           num += 1
           localName = String.Format("{0} ({1})", layerName, num)
-        Loop While (context.Target.Layers.FindByFullPath(localName, -1) >= 0)
+        Loop While (context.Target.Layers.FindByFullPath(If(parentPath.IsDefaultOrEmpty, localName, CStr(parentPath) & "::" & localName), -1) >= 0)
         layerName = CType(localName, ModelContentName)
       End If
       If docLayer Is Nothing AndAlso context.Permisions.HasFlag(PushContentPermissions.Add) Then
