@@ -769,7 +769,7 @@ Namespace Grasshopper.Rhinoceros.Model
           Do
             counter += 1
             candidate = $"{stem} ({counter})"
-          Loop While context.Target.Layers.FindByFullPath(candidate, -1) >= 0
+          Loop While context.Target.Layers.FindByFullPath(If(parentPath.IsDefaultOrEmpty, candidate, CStr(parentPath / CType(candidate, ModelContentName))), -1) >= 0
           stem = candidate
 
         End If
@@ -966,6 +966,7 @@ Namespace Grasshopper.Rhinoceros.Model
                       layer.SectionStyleIndex = style.Index
                       layer.RemoveCustomSectionStyle()
                     End If
+                    modify = True
                   End If
 
                   If modelContent.Material IsNot Nothing Then
