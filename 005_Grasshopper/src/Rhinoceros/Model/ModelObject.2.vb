@@ -91,7 +91,7 @@ Namespace Grasshopper.Rhinoceros.Model
 
       ' Tested on this object's own attributes, not on the clone. Resolution uses the sectioner
       ' passed in.
-      If Me.Attribs.SectionStyle Is Nothing OrElse Me.Attribs.SectionStyle.Value.IsUnset() Then
+      If Me.Attribs.SectionStyle Is Nothing OrElse Me.Attribs.SectionStyle.Value.IsUnset() OrElse Me.Attribs.SectionStyle.Value.IsByLayer() Then
         effectiveAttributes.SectionStyle = Me.EffectiveSectionStyle(toEvaluate, sectioner)
       End If
 
@@ -224,6 +224,15 @@ Namespace Grasshopper.Rhinoceros.Model
       If Me.Attribs.Render IsNot Nothing AndAlso
          Me.Attribs.Render.Material IsNot Nothing AndAlso Not Me.Attribs.Render.Material.IsByLayer() Then
         Return Me.Attribs.Render.Material
+      End If
+      If parents IsNot Nothing Then
+        For parentIndex = 0 To parents.Count - 1
+          Dim parentKey = parents(parentIndex)
+          Dim parent = parentKey?.EffectiveRenderMaterial(parents.Take(parentIndex).ToList())
+          If parent IsNot Nothing AndAlso Me.AttemptAddUserStringWithUnique(New ModelInvalidEffective(Me, parent, "render material"), key:=parentKey) Then
+            Return parent
+          End If
+        Next
       End If
       Return Nothing
     End Function
@@ -841,7 +850,7 @@ Namespace Grasshopper.Rhinoceros.Model
 
       Protected Overrides Function SubPushContent(ByVal modelContent As ModelObject, ByVal context As PushContentContext, <Out> ByRef externalId As String) As Boolean
 
-        externalId = ModelObject.PushReference(context, modelContent)?.Name
+        externalId = ModelObject.PushReference(context, modelContent)?.Id.ToString()
 
         Return Not String.IsNullOrWhiteSpace(externalId)
 
