@@ -714,6 +714,7 @@ Namespace Grasshopper.Rhinoceros.Model
       End Function
 
       Private Shared Function GeometryEquivalents(left As IGH_GeometricGoo, right As IGH_GeometricGoo, comparer As IEquivalenceComparer) As Boolean
+        If left Is Nothing OrElse right Is Nothing Then Return left Is right
         If Not comparer.Equivalents(left.GetType(), right.GetType()) Then Return False
         Dim leftValue = left.ScriptVariable()
         Dim rightValue = right.ScriptVariable()
@@ -873,7 +874,9 @@ Namespace Grasshopper.Rhinoceros.Model
       Friend Shared Shadows Function From(rhinoObject As RhinoObject, Optional document As RhinoDoc = Nothing) As Attributes
         If rhinoObject Is Nothing Then Return Nothing
         document = If(rhinoObject.Document, document)
-        Return From(document, rhinoObject.Attributes, ObjRefToGeometry(New ObjRef(rhinoObject)))
+        Using reference As New ObjRef(rhinoObject)
+          Return From(document, rhinoObject.Attributes, ObjRefToGeometry(reference))
+        End Using
       End Function
       Friend Shared Shadows Function From(document As RhinoDoc, objectAttributes As ObjectAttributes, geometry As GeometryBase) As Attributes
         Dim geo = ToGeometricGoo(geometry.Duplicate())
