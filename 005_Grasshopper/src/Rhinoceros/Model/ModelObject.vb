@@ -594,7 +594,7 @@ Namespace Grasshopper.Rhinoceros.Model
 
         ' Copy per face color.
         If Not face.PerFaceColor.IsEmpty Then
-          Dim display = attributes.Display.ToAttributes()
+          Dim display = If(attributes.Display?.ToAttributes(), New ObjectDisplay.Attributes())
           display.Color = New ObjectDisplayColor.Value(ObjectColorSource.ColorFromObject, CType(face.PerFaceColor, ModelColor))
           attributes.Display = CType(display, ObjectDisplay)
         End If
@@ -1483,6 +1483,7 @@ Namespace Grasshopper.Rhinoceros.Model
       Private Shared Function GeometryEquivalents(left As IGH_GeometricGoo, right As IGH_GeometricGoo, comparer As IEquivalenceComparer) As Boolean
         ' The wrapper types must match. Document geometry is then compared with the same rule used
         ' for pushing, and other values with the comparer.
+        If left Is Nothing OrElse right Is Nothing Then Return left Is Nothing AndAlso right Is Nothing
         If Not comparer.Equivalents(left.GetType(), right.GetType()) Then Return False
 
         Dim ls = left.ScriptVariable()
@@ -1586,7 +1587,7 @@ Namespace Grasshopper.Rhinoceros.Model
           Case GetType(GH_DetailView) : Return New GH_DetailView(Visit(Of DetailView)(_Geometry.ScriptVariable(), visitor))
           Case GetType(GH_ClippingPlane)
             Dim pc = DirectCast(Geometry, GH_ClippingPlane)
-            Return New GH_ClippingPlane(CType(Geometry.ScriptVariable(), ClippingPlaneSurface)) With {
+            Return New GH_ClippingPlane(Visit(Of ClippingPlaneSurface)(_Geometry.ScriptVariable(), visitor)) With {
               .LabelStyle = pc.LabelStyle,
               .AnnotationStyle = pc.AnnotationStyle
             }
