@@ -90,10 +90,9 @@ Namespace Grasshopper.Rhinoceros.Model.Params
         Me.PrepareForPrompt()
 
         Dim prev As ModelEarthAnchorPoint = New ModelEarthAnchorPoint
-        ' Only the first stored anchor seeds the prompt. All stored data is cleared, and accepting
+        ' Only the first stored anchor seeds the prompt. Accepting clears all stored data and
         ' leaves a single anchor.
         If Me.PersistentData.Count > 0 Then prev = Me.PersistentData.FirstOrDefault()
-        Me.PersistentData.Clear()
 
         Dim attrs As ModelEarthAnchorPoint.Attributes = prev.ToAttributes()
 
@@ -238,6 +237,8 @@ Namespace Grasshopper.Rhinoceros.Model.Params
         If Not attrs.Latitude.HasValue Then attrs.Latitude = 0
         If Not attrs.Longitude.HasValue Then attrs.Longitude = 0
 
+        RecordPersistentDataEvent($"Set: {NickName}")
+        Me.PersistentData.Clear()
         PersistentData.Append(DirectCast(attrs.ToModelData(), ModelEarthAnchorPoint))
         OnObjectChanged(GH_ObjectEventType.PersistentData)
         ExpireSolution(True)
