@@ -38,7 +38,7 @@ Namespace Grasshopper.Rhinoceros.Model.Params
     End Function
 
     Protected Overrides Function PreferredCast(data As Object) As GH_InstanceReference
-      If Not TypeOf data Is GH_InstanceReference Then Return Nothing
+      If Not TypeOf data Is InstanceReferenceGeometry Then Return Nothing
       Return New GH_InstanceReference(DirectCast(data, InstanceReferenceGeometry))
     End Function
 
