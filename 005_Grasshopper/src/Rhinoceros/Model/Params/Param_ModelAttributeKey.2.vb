@@ -81,7 +81,7 @@ Namespace Grasshopper.Rhinoceros.Model.Params
       ' A missing field defaults to 0. The source is stored as a byte, so Source values must fit
       ' in 0 to 255.
       If Not reader.TryGetByte("AttributesSource", i0) Then i0 = 0
-      Me.AttributeSource = CType(i0, GH_ModelAttributeKey.Source)
+      Me._AttributeSource = CType(i0, GH_ModelAttributeKey.Source)
 
       Return MyBase.Read(reader)
     End Function
@@ -172,10 +172,12 @@ Namespace Grasshopper.Rhinoceros.Model.Params
       If _SelectedIndex >= input_source_list.Items.Count Then
         _SelectedIndex = 0
       End If
-      input_source_list.SelectedIndex = _SelectedIndex
+      If input_source_list.Items.Count > 0 Then
+        input_source_list.SelectedIndex = _SelectedIndex
+      End If
       Grasshopper.Kernel.GH_DocumentObject.Menu_AppendCustomItem(menu, input_source_list)
       Grasshopper.Kernel.GH_DocumentObject.Menu_AppendCustomItem(menu, listBox)
-      RefreshList(listBox, CStr(input_source_list.SelectedItem))
+      If input_source_list.Items.Count > 0 Then RefreshList(listBox, CStr(input_source_list.SelectedItem))
     End Sub
 
     ''' <summary>
