@@ -189,11 +189,9 @@ Namespace Grasshopper.Rhinoceros.Model.Params
           PropertyAttributes.Add("Default", properties)
         End If
         If types.Count > 1 Then
-          Dim common_properties = New HashSet(Of String)
-          Dim first_attributes = PropertyAttributes.ElementAt(0).Value
+          Dim common_properties = New HashSet(Of String)(PropertyAttributes.ElementAt(0).Value)
           For i = 1 To PropertyAttributes.Count - 1
-            Enumerable.ToList(Enumerable.Intersect(Of String)(first_attributes, PropertyAttributes.ElementAt(i).Value)).ForEach(Function(a As String) common_properties.Add(a))
-            first_attributes = PropertyAttributes.ElementAt(i).Value
+            common_properties.IntersectWith(PropertyAttributes.ElementAt(i).Value)
           Next
           PropertyAttributes.Add("Common Properties", common_properties)
           Dim all_properties = New HashSet(Of String)(Enumerable.SelectMany(Of KeyValuePair(Of String, HashSet(Of String)), String)(PropertyAttributes, Function(x) x.Value))
