@@ -145,7 +145,7 @@ Namespace Grasshopper.Rhinoceros
     ' Perceived lightness (CIE L*) of a color, 0..1
     Private Shared Function PerceivedLightness(rgb As ColorRGBA) As Double
       Dim r = ToLinear(rgb.R) : Dim g = ToLinear(rgb.G) : Dim b = ToLinear(rgb.B)
-      Dim z = LStar(r * 0.0721 + g * 0.7154 + b * 0.2125)
+      Dim z = LStar(r * 0.2125 + g * 0.7154 + b * 0.0721)
 
       ' L* runs 0..100 for Y in 0..1, so the result is 0..1. Example: Y = 0.18 gives L* ≈ 49.5,
       ' which returns 0.495.
