@@ -168,7 +168,7 @@ Namespace Grasshopper.Rhinoceros
                 Case 2
                     Dim value As Integer = Nothing
                     If reader.TryGetInt32(name, value) Then
-                        serializable = CType(CObj(value), TEnum)
+                        serializable = CType([Enum].ToObject(GetType(TEnum), value), TEnum)
                     End If
                 Case 4
                     Dim value As Integer = Nothing
@@ -294,7 +294,7 @@ Namespace Grasshopper.Rhinoceros
 
 #Region "Common Objects"
         Friend Shared Function WriteCommonObject(Of T As {Class, ISerializable})(writer As GH_IWriter, name As String, ByRef serializable As T) As Boolean
-            If GetType(T).IsAbstract Then Throw New ArgumentException("Abstract type serialization is not supported.", NameOf(serializable))
+            If GetType(T).IsAbstract AndAlso GetType(T) IsNot GetType(GeometryBase) Then Throw New ArgumentException("Abstract type serialization is not supported.", NameOf(serializable))
             If serializable Is Nothing Then Return True
 
             Try
@@ -320,7 +320,7 @@ Namespace Grasshopper.Rhinoceros
             Return False
         End Function
         Friend Shared Function ReadCommonObject(Of T As {Class, ISerializable})(reader As GH_IReader, name As String, <Out> ByRef serializable As T) As Boolean
-            If GetType(T).IsAbstract Then Throw New ArgumentException("Abstract type serialization is not supported.", NameOf(serializable))
+            If GetType(T).IsAbstract AndAlso GetType(T) IsNot GetType(GeometryBase) Then Throw New ArgumentException("Abstract type serialization is not supported.", NameOf(serializable))
             If GetType(T).Assembly IsNot GetType(Rhino.Runtime.CommonObject).Assembly Then Throw New ArgumentException("Abstract type serialization is not supported.", NameOf(serializable))
             serializable = Nothing
 
@@ -486,7 +486,11 @@ Namespace Grasshopper.Rhinoceros
                 Dim chunk As GH_IWriter = If(index < 0, writer.CreateChunk(name), writer.CreateChunk(name, index))
                 If GetType(T).IsInterface OrElse Not GetType(T).IsSealed Then
                     If Not GetType(IGH_Goo).IsAssignableFrom(GetType(T)) Then Throw New ArgumentException($"{GetType(T)} is not a sealed type and does not implement {NameOf(IGH_Goo)} interface", NameOf(serializable))
-                    writer.SetString(name, serializable.GetType.FullName)
+                    If index < 0 Then
+                        writer.SetString(name, serializable.GetType.FullName)
+                    Else
+                        writer.SetString(name, index, serializable.GetType.FullName)
+                    End If
                 End If
                 If serializable.Write(chunk) Then Return True
             Catch ex As Exception
@@ -503,7 +507,7 @@ Namespace Grasshopper.Rhinoceros
                     If GetType(T).IsInterface OrElse Not GetType(T).IsSealed Then
                         If Not GetType(IGH_Goo).IsAssignableFrom(GetType(T)) Then Throw New ArgumentException($"{GetType(T)} is not a sealed type and does not implement {NameOf(IGH_Goo)} interface", NameOf(serializable))
                         Dim typeName As String = String.Empty
-                        typeofT = If(reader.TryGetString(name, typeName), GH_TypeCache.FindGooType(typeName), typeofT)
+                        typeofT = If(If(index < 0, reader.TryGetString(name, typeName), reader.TryGetString(name, index, typeName)), GH_TypeCache.FindGooType(typeName), typeofT)
                         If typeofT Is Nothing Then Throw New ApplicationException($"Type '{typeName}' not found.")
                     End If
                     serializable = CType(Activator.CreateInstance(typeofT, True), T)
