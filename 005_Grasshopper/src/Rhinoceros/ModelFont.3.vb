@@ -350,9 +350,10 @@ Namespace Grasshopper.Rhinoceros
     End Function
 
     Private Shared Function RegionFromChar(ch As String, f As Font, format As StringFormat) As Region
-      Dim path As New GraphicsPath()
-      path.AddString(ch.ToString(), f.FontFamily, CInt(f.Style), f.Size, Point.Empty, format)
-      Return New Region(path)
+      Using path As New GraphicsPath()
+        path.AddString(ch.ToString(), f.FontFamily, CInt(f.Style), f.Size, Point.Empty, format)
+        Return New Region(path)
+      End Using
     End Function
 
     Private Shared Function RegionsAreEqual(r1 As Region, r2 As Region) As Boolean
