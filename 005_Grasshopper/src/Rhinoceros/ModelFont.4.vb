@@ -81,7 +81,7 @@ Namespace Grasshopper.Rhinoceros
     Public Shared ReadOnly Property InstalledFamilies As IReadOnlyList(Of String)
       Get
         If (_InstalledFamilies Is Nothing) Then
-          Rhino.DocObjects.Font.AvailableFontFaceNames()
+          _InstalledFamilies = Rhino.DocObjects.Font.AvailableFontFaceNames()
         End If
         Return _InstalledFamilies
       End Get
