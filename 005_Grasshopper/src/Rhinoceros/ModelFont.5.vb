@@ -240,6 +240,7 @@ Namespace Grasshopper.Rhinoceros
             Dim ctx As New StreamingContext(StreamingContextStates.All, opt)
             Dim ms As New System.IO.MemoryStream(compressedBytes)
             Dim bf As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter(Nothing, ctx)
+            bf.Binder = New FontBinder()
             serializable = TryCast(bf.Deserialize(ms), Rhino.DocObjects.Font)
             ms.Close()
             Return True
@@ -247,6 +248,17 @@ Namespace Grasshopper.Rhinoceros
         End If
       End If
     End Function
+
+    Private NotInheritable Class FontBinder
+      Inherits SerializationBinder
+      Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+        If typeName = GetType(Rhino.DocObjects.Font).FullName Then Return GetType(Rhino.DocObjects.Font)
+        Dim t As Type = Type.GetType(typeName & ", " & assemblyName, False)
+        Dim e As Type = If(t IsNot Nothing AndAlso t.IsArray, t.GetElementType(), t)
+        If e IsNot Nothing AndAlso (e.IsPrimitive OrElse e.IsEnum OrElse e Is GetType(String)) Then Return t
+        Throw New SerializationException(String.Format("Type {0} is not permitted.", typeName))
+      End Function
+    End Class
 #End Region
 
   End Class
