@@ -1028,9 +1028,9 @@ Namespace Grasshopper.Rhinoceros
     End Function
 
     ''' <summary>
-    ''' Caches a clone under guid with ReferenceID set, and returns the argument itself. Without a
-    ''' manifest nothing is cached: that is any headless document while synchronizing, or a headless
-    ''' one that is not isolated.
+    ''' Caches a clone under guid with ReferenceID set, and returns that clone. Without a manifest
+    ''' nothing is cached and the argument itself is returned: that is any headless document while
+    ''' synchronizing, or a headless one that is not isolated.
     ''' </summary>
     Public Shared Function AddContent(Of T As ModelContent)(document As RhinoDoc, guid As Guid, content As T) As T
       Dim manifest = ManifestOf(document)
@@ -1038,6 +1038,7 @@ Namespace Grasshopper.Rhinoceros
         Dim reference = CType(CType(content, ICloneable).Clone, T)
         reference.ReferenceID = guid
         AddContent(manifest.Content, guid, reference)
+        Return reference
       End If
       Return content
     End Function
