@@ -233,7 +233,7 @@ Namespace Grasshopper.Rhinoceros
     End Sub
 
     Protected Friend Overrides Function ScriptVariable() As Object
-      Return New MeshingParameters(_Attributes.Parameters)
+      Return If(_Attributes.Parameters Is Nothing, Nothing, New MeshingParameters(_Attributes.Parameters))
     End Function
     Protected Overrides Function Clone() As Object
       Dim duplicate As ModelMeshingParameters = DirectCast(MyBase.Clone(), ModelMeshingParameters)
