@@ -53,7 +53,7 @@ Namespace Grasshopper.Rhinoceros
       End Function
 
       Public Overrides Function Equals(other As Object) As Boolean
-        Return Equals(If(TypeOf other Is Value, CType(other, Value), New Value()))
+        Return TypeOf other Is Value AndAlso Equals(CType(other, Value))
       End Function
 
       Public Overloads Function Equals(ByVal other As Value) As Boolean
@@ -374,6 +374,7 @@ Namespace Grasshopper.Rhinoceros
             If boundaryLinetype Is Nothing Then Continue For
             If ConvertUnits(boundaryLinetype, r) Then
               customSection.SetBoundaryLinetype(boundaryLinetype)
+              docLayer.SetCustomSectionStyle(customSection)
               document.Layers.Modify(
                 docLayer,
                 docLayer.Index,
@@ -463,6 +464,7 @@ Namespace Grasshopper.Rhinoceros
             If boundaryLinetype IsNot Nothing AndAlso
                 ConvertUnits(boundaryLinetype, r) Then
               customSection.SetBoundaryLinetype(boundaryLinetype)
+              obj.Attributes.SetCustomSectionStyle(customSection)
             End If
 
             Dim annotationObj = TryCast(obj, Rhino.DocObjects.AnnotationObjectBase)
