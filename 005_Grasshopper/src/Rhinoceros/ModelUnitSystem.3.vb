@@ -272,6 +272,7 @@ Namespace Grasshopper.Rhinoceros
         Case UnitSystem.Gigameters : Return True
         Case UnitSystem.Microns : Return True
         Case UnitSystem.Nanometers : Return True
+        Case UnitSystem.Angstroms : Return True
         Case Else : Return False
       End Select
     End Function
