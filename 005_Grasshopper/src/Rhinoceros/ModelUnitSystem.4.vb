@@ -376,7 +376,7 @@ Namespace Grasshopper.Rhinoceros
         If TryParse(input, b) Then
           x = New Value(b)
         Else
-          x = Nothing
+          Return Nothing
         End If
 
         Return x
@@ -430,7 +430,8 @@ Namespace Grasshopper.Rhinoceros
       ''' <param name="other">Object to test.</param>
       ''' <returns>True if equal, False if unequal or other is not <see cref="Value"/></returns>
       Public Overrides Function Equals(other As Object) As Boolean
-        Return Equals(If(TypeOf other Is Value, CType(other, Value), Nothing))
+        If Not (TypeOf other Is Value) Then Return False
+        Return Equals(CType(other, Value))
       End Function
 
       Public Overloads Function Equals(other As Value) As Boolean
