@@ -90,7 +90,7 @@ Namespace Grasshopper.Rhinoceros
         Dim us As New ModelUnitSystem(space, document)
         ' A factor of exactly 1 maps onto the named Rhino system. Any other scale is applied as a
         ' custom system described by name and meters per unit.
-        If Me.Factor = 1.0 Then
+        If Me.Factor = 1.0 AndAlso Me.BaseSystem <> UnitSystem.CustomUnitSystem Then
           If adjustModel Then
             document.AdjustModelUnitSystem(Me.BaseSystem, scale)
           Else
@@ -159,7 +159,7 @@ Namespace Grasshopper.Rhinoceros
           Return UnitSystem.Unset
         End If
         meterPerUnit = Me.Factor * RhinoMath.UnitScale(Me.BaseSystem, UnitSystem.Meters)
-        If meterPerUnit <> 1 Then
+        If Me.Factor <> 1.0 Then
           Return UnitSystem.CustomUnitSystem
         End If
         Return Me.BaseSystem
@@ -268,7 +268,7 @@ Namespace Grasshopper.Rhinoceros
         Return Not left.Equals(right)
       End Operator
       Public Overrides Function Equals(other As Object) As Boolean
-        Return Me.Equals(If(TypeOf other Is Value, CType(other, Value), Nothing))
+        Return TypeOf other Is Value AndAlso Me.Equals(CType(other, Value))
       End Function
       Public Overloads Function Equals(other As Value) As Boolean
         ' Name matches case-sensitively. Factor is the normalised property, so a stored 0 equals
@@ -645,7 +645,7 @@ Namespace Grasshopper.Rhinoceros
           Return Value.Pixels
         Else
           Dim parsed As UnitSystem = UnitSystem.Unset
-          Return If(TryParse(text, parsed), New Value(parsed, Nothing), CType(Nothing, Value))
+          Return If(TryParse(text, parsed), New ModelUnitSystem(New Value(parsed, Nothing)), Nothing)
         End If
       End If
       Return Nothing
