@@ -142,9 +142,9 @@ Namespace Grasshopper.Rhinoceros
 
     ''' <inheritdoc/>
     Public Overrides Function GetHashCode() As Integer
-      ' The hash uses DisplayName, matching Equals, so equal values hash alike. DisplayName must
-      ' not be Nothing here.
-      Return Me.DisplayName.GetHashCode()
+      ' The hash uses DisplayName, matching Equals, so equal values hash alike. A Nothing
+      ' DisplayName hashes as an empty string.
+      Return If(Me.DisplayName, String.Empty).GetHashCode()
     End Function
 
     ''' <inheritdoc/>
