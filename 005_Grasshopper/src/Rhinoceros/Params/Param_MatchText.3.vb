@@ -153,12 +153,9 @@ Namespace Grasshopper.Rhinoceros.Params
       ' A null culture falls back to the invariant culture.
       If culture Is Nothing Then culture = CultureInfo.InvariantCulture
 
-      Dim options As CompareOptions = CompareOptions.None
-      If ignoreCase Then options = CompareOptions.IgnoreCase
-
-      ' Compares whole strings; 0 means equal under the options. "Wall" against "wall" with
+      ' Tests the text under the stored matching mode. "Wall" against "wall" in Equals mode with
       ' ignoreCase matches, and with Negate on the result becomes False.
-      Dim rc As Boolean = culture.CompareInfo.Compare(value, pattern, options) = 0
+      Dim rc As Boolean = GH_PatternMatching.IsMatch(m_matchingMode, value, pattern, ignoreCase, culture)
       Return rc Xor m_negate
     End Function
 
