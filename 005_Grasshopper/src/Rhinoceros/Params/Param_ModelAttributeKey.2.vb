@@ -199,7 +199,7 @@ Namespace Grasshopper.Rhinoceros.Params
         Me.BaseType = "Model Object"
       End If
       If Not reader.TryGetString("BaseProperty", Me.BaseProperty) Then
-        Me.BaseProperty = String.Empty
+        Me.BaseProperty = If(oldSource = 1, "UserText", String.Empty)
       End If
       ' When the flag is absent, it is derived from MutableNickName as that value stands before
       ' MyBase.Read runs. An immutable nickname is taken to mean the expression was shown.
