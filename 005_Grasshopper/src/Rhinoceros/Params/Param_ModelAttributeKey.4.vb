@@ -200,11 +200,9 @@ Namespace Grasshopper.Rhinoceros.Params
 
       ' If more than one category, add a collection of properties shared between categories
       If baseTypesSet.Count > 1 Then
-        Dim common As New HashSet(Of String)
-        Dim intersection As HashSet(Of String) = PropertyAttributes.ElementAt(0).Value
+        Dim common As New HashSet(Of String)(PropertyAttributes.ElementAt(0).Value)
         For i As Integer = 1 To PropertyAttributes.Count - 1
-          intersection.Intersect(PropertyAttributes.ElementAt(i).Value).ToList().ForEach(Function(x) common.Add(x))
-          intersection = PropertyAttributes.ElementAt(i).Value
+          common.IntersectWith(PropertyAttributes.ElementAt(i).Value)
         Next
         PropertyAttributes.Add("Common Properties", common)
 
