@@ -60,11 +60,11 @@ Namespace Grasshopper.Rhinoceros.Params
       If res = GetResult.String Then
         Dim inUnit = gs.StringResult
         ' Spaces are removed and case is ignored before the input is compared with each UnitSystem
-        ' value converted by CStr. The first match wins.
+        ' value's name. The first match wins.
         inUnit = inUnit.Replace(" ", "")
         Dim units = System.Enum.GetValues(GetType(UnitSystem))
         For Each unit As UnitSystem In units
-          If String.Compare(inUnit.ToLower, CStr(unit).ToLower, StringComparison.InvariantCultureIgnoreCase) = 0 Then
+          If String.Compare(inUnit.ToLower, unit.ToString().ToLower, StringComparison.InvariantCultureIgnoreCase) = 0 Then
             Dim attr As New GH_ModelUnitSystem.Attributes() With {
                   .BaseSystem = unit
             }
