@@ -61,7 +61,7 @@ Namespace Grasshopper.Rhinoceros.Params
 
         ' The first matching member wins. No match, or an empty reply, cancels.
         For Each tp As UnitSystem In [Enum].GetValues(GetType(UnitSystem))
-          If String.Compare(new_units.ToLower(), CStr(tp).ToLower(), StringComparison.InvariantCultureIgnoreCase) = 0 Then
+          If String.Compare(new_units.ToLower(), tp.ToString().ToLower(), StringComparison.InvariantCultureIgnoreCase) = 0 Then
             value = New GH_ModelUnitSystem.Attributes() With {.UnitSystem = tp}
             Return GH_GetterResult.success
           End If
