@@ -181,7 +181,7 @@ Namespace Grasshopper.Rhinoceros.Params
                       True, MatchingMode = GH_PatternMatching.MatchingMode.EndsWith).ToolTipText = "判断一段文本是否以此参数中的字符结尾"
 
       Menu_MoveItem(matchmenu, {"简化", "嫁接", "拍平", "反转"})
-      Menu_MoveItem(filtermenu, {"简化", "嫁接", "平", "反转"})
+      Menu_MoveItem(filtermenu, {"简化", "嫁接", "拍平", "反转"})
 
     End Sub
     Private Sub Menu_NegateClick(sender As Object, e As EventArgs)
