@@ -346,17 +346,17 @@ Namespace Grasshopper.Rhinoceros.Render
 #Region "Methods"
     Friend Function ToRenderMaterial(Optional target As RenderMaterial = Nothing) As RenderMaterial
       Dim attribs = Me.Attribs : If attribs Is Nothing Then Return Nothing
-      ' No render material is produced for an unnamed material.
-      If String.IsNullOrWhiteSpace(attribs.FullName) Then Return Nothing
+      ' An unnamed material gets a blank name here; callers set the final name.
+      Dim fullName = If(String.IsNullOrWhiteSpace(attribs.FullName), String.Empty, attribs.FullName)
       ' Falls back to the default material's settings when no content is wrapped.
       Dim source = If(attribs.RenderMaterial, Material.DefaultMaterial.RenderMaterial)
       If target Is Nothing Then
         target = DirectCast(source.MakeCopy, RenderMaterial)
-        target.Name = attribs.FullName
+        target.Name = fullName
         target.Notes = attribs.Notes
         target.Tags = attribs.Tags
       Else
-        target.Name = attribs.FullName
+        target.Name = fullName
         target.Notes = attribs.Notes
         target.Tags = attribs.Tags
         ' Fills an existing target in place, so its identity in the document stays the same.
@@ -607,7 +607,7 @@ Namespace Grasshopper.Rhinoceros.Render
         Dim isDisplayMaterial As Boolean = False
         ' The field only has to be present, whatever its value. Display-only materials are never
         ' added to the target, and the caller gets Guid.Empty.
-        If modelContent.Attribs.RenderMaterial.Fields.TryGetValue("gh-display-material", isDisplayMaterial) Then
+        If modelContent.Attribs.RenderMaterial IsNot Nothing AndAlso modelContent.Attribs.RenderMaterial.Fields.TryGetValue("gh-display-material", isDisplayMaterial) Then
           externalId = Guid.Empty.ToString
           Return False
         End If
