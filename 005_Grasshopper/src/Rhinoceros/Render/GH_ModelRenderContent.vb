@@ -127,7 +127,7 @@ Namespace Grasshopper.Rhinoceros.Render
         Dim leftType = left.IndexOf("type-id")
         Dim rightType = right.IndexOf("type-id")
         If leftType <> rightType Then Return False
-        For i As Integer = leftType To left.Length - 1
+        For i As Integer = Math.Max(leftType, 0) To left.Length - 1
           If left(i) <> right(i) Then Return False
         Next
 
