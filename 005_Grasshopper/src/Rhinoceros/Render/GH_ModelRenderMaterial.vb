@@ -260,7 +260,7 @@ Public NotInheritable Class GH_ModelRenderMaterial
     If Attribs.RenderMaterial Is Nothing Then
       ' With no render material, the document material is reset to the default material.
       material.CopyFrom(Material.DefaultMaterial)
-      If Path.IsDefault Then
+      If Not Path.IsDefault Then
         material.Name = CStr(Path)
       End If
       Return True
@@ -518,6 +518,7 @@ Public NotInheritable Class GH_ModelRenderMaterial
         End If
       End If
 
+      If target Is Nothing Then Return False
       externalId = target.Id.ToString
       Return True
     End Function
