@@ -81,10 +81,11 @@ Partial Public MustInherit Class ModelRenderContent
             Dim hashCode As Integer
             hashCode = 0
             hashCode = hashCode Xor comparer.GetHashCode(content.TypeId)
-            hashCode = hashCode Xor comparer.GetHashCode(content.Name)
-            hashCode = hashCode Xor comparer.GetHashCode(content.Notes)
-            hashCode = hashCode Xor comparer.GetHashCode(content.Tags)
+            hashCode = hashCode Xor StringComparer.OrdinalIgnoreCase.GetHashCode(If(RemoveParenthesis(content.Name), String.Empty))
+            hashCode = hashCode Xor StringComparer.OrdinalIgnoreCase.GetHashCode(If(content.Notes, String.Empty))
+            hashCode = hashCode Xor StringComparer.OrdinalIgnoreCase.GetHashCode(If(content.Tags, String.Empty))
             For Each field In content.Fields
+                If field.Name = ModelContentEnabler.TrackingKeyField OrElse TypeOf (field) Is DoubleField Then Continue For
                 hashCode = hashCode Xor comparer.GetHashCode(field.ValueAsObject)
             Next
             For Each child In GetChilds(content)
