@@ -175,6 +175,7 @@ Namespace Grasshopper.Rhinoceros.Render
 
       Public Overloads Shared Function Equals(left As RenderContent, right As RenderContent) As Boolean
         If ReferenceEquals(left, right) Then Return True
+        If left Is Nothing OrElse right Is Nothing Then Return False
 
         If left.TypeId <> right.TypeId Then Return False
 
@@ -190,6 +191,10 @@ Namespace Grasshopper.Rhinoceros.Render
           Dim rightField = rightFields.GetField(LeftField.Name)
           If rightField Is Nothing Then Return False
           If Not Object.Equals(LeftField.ValueAsObject(), rightField.ValueAsObject()) Then Return False
+        Next
+        ' Each field on the right must also exist on the left.
+        For Each RightFieldItem In rightFields
+          If leftFields.GetField(RightFieldItem.Name) Is Nothing Then Return False
         Next
 
         Dim leftChilds = GetChilds(left).ToArray()
