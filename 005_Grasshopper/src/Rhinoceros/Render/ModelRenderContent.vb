@@ -585,9 +585,9 @@ Namespace Grasshopper.Rhinoceros.Render
     Friend Shared Function ChildSlotAmount(ByVal renderContent As Rhino.Render.RenderContent, ByVal slotName As String) As Double?
       If renderContent Is Nothing Then Return Nothing
 
-      ' The math runs in Single and is then widened. A slot amount of 100 gives (100 - 0.01) *
-      ' 0.01, about 0.9999 rather than 1.0, and 50 gives about 0.4999.
-      Return CDbl((CSng(renderContent.ChildSlotAmount(slotName)) - 0.01F) * 0.01F)
+      ' The math runs in Single and is then widened. A slot amount of 100 gives 100 * 0.01, about
+      ' 1.0, and 50 gives about 0.5.
+      Return CDbl(CSng(renderContent.ChildSlotAmount(slotName)) * 0.01F)
     End Function
 
     ''' <summary>
