@@ -262,7 +262,7 @@ Namespace Grasshopper.Rhinoceros.Render
     End Operator
 
     Friend Function AsRenderEnvironment() As Rhino.Render.RenderEnvironment
-      Return If(attribs.RenderEnvironment, Unset.AsRenderEnvironment())
+      Return If(attribs.RenderEnvironment, Unset.Attribs.RenderEnvironment)
     End Function
 
     Friend Function ToRenderEnvironment(Optional target As Rhino.Render.RenderEnvironment = Nothing) As Rhino.Render.RenderEnvironment
@@ -291,7 +291,7 @@ Namespace Grasshopper.Rhinoceros.Render
       Dim value As ModelRenderEnvironment = ModelContent.Cast(Of ModelRenderEnvironment.Attributes, ModelRenderEnvironment)(source)
       If value IsNot Nothing Then Return value
       ' Colours become basic environments with that colour as background.
-      If GetType(Kernel.Types.GH_Colour).IsAssignableFrom(source.GetType()) Then
+      If source IsNot Nothing AndAlso GetType(Kernel.Types.GH_Colour).IsAssignableFrom(source.GetType()) Then
         Return CType(Attributes.From(CType(DirectCast(source, Kernel.Types.GH_Colour).Value, ColorRGBA)), ModelRenderEnvironment)
       End If
       Return Nothing
