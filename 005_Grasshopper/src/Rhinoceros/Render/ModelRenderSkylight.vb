@@ -73,14 +73,15 @@ Public NotInheritable Class ModelRenderSkylight : Inherits ModelContent
   End Operator
 
   Public Shared Shadows Function Cast(source As Object) As ModelRenderSkylight
+    If source Is Nothing Then Return Nothing
 
     Dim result = ModelContent.Cast(Of Attributes, ModelRenderSkylight)(source)
     If result IsNot Nothing Then Return result
 
     If GetType(Grasshopper.Kernel.Types.GH_Light).IsAssignableFrom(source.GetType) Then
       Dim light = DirectCast(source, Grasshopper.Kernel.Types.GH_Light).Value
-      ' Ambient lights are not converted; Cast returns Nothing for them.
-      If light.LightStyle = Rhino.Geometry.LightStyle.Ambient Then Return Nothing
+      ' Only ambient lights are converted; Cast returns Nothing for other styles.
+      If light.LightStyle <> Rhino.Geometry.LightStyle.Ambient Then Return Nothing
       Dim _Attribs = New Attributes With
  {
    .Enabled = light.IsEnabled
