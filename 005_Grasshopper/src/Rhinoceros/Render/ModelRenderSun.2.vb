@@ -430,9 +430,9 @@ Namespace Grasshopper.Rhinoceros.Render
           Dim sun As New Rhino.Display.Sun()
 
           ' SetPositionOnly only decides whether a value is returned. The result is the stored
-          ' time converted with this machine's zone, and a failed position gives Nothing.
+          ' time shifted by the sun's zone and daylight saving, and a failed position gives Nothing.
           If (sun.SetPositionOnly(utc.Value, lon, lat)) Then
-            Return utc.Value.ToLocalTime()
+            Return utc.Value.Add(CivilOffset(Properties.TimeZone.Value.GetValueOrDefault(), Properties.DaylightSavingEnabled.Value.GetValueOrDefault(), Properties.DaylightSavingMinutes.Value.GetValueOrDefault()))
           End If
           Return Nothing
         End Get
@@ -445,13 +445,18 @@ Namespace Grasshopper.Rhinoceros.Render
         Dim ds As New Rhino.Display.Sun()
         ' Unlike CivilDateTime, a failed position here returns the UTC value unchanged instead of
         ' Nothing.
-        If (ds.SetPositionOnly(utc, lon, lat)) Then Return utc.ToLocalTime()
+        If (ds.SetPositionOnly(utc, lon, lat)) Then Return utc.Add(CivilOffset(sun.TimeZone, sun.DaylightSaving, 60 * sun.DaylightSavingHours))
         Return utc
       End Function
       Friend Shared Sub SetCivilDateTime(ByVal sun As Rhino.Render.Sun, ByVal time As Date)
-        ' The time is stored with no zone conversion.
-        sun.DateTime = time
+        ' The civil time is shifted back by the sun's zone and daylight saving and stored as UTC.
+        sun.DateTime = time.Subtract(CivilOffset(sun.TimeZone, sun.DaylightSaving, 60 * sun.DaylightSavingHours))
       End Sub
+      Private Shared Function CivilOffset(ByVal zone As Double, ByVal daylightSaving As Boolean, ByVal daylightSavingMinutes As Double) As TimeSpan
+        Dim offset As TimeSpan = TimeSpan.FromHours(zone)
+        If (daylightSaving) Then offset = offset.Add(TimeSpan.FromMinutes(daylightSavingMinutes))
+        Return offset
+      End Function
 
       Protected Overrides Function Equals(ByVal other As Object, ByVal comparer As IEqualityComparer) As Boolean
         Return Equals(TryCast(other, Attributes), comparer)
@@ -492,8 +497,8 @@ Namespace Grasshopper.Rhinoceros.Render
         Return From(document.RenderSettings.UpdateDefaults().Sun)
       End Function
       ''' <summary>
-      ''' Copies the render sun field by field, and Manual mirrors UsePosition. DateTime is not read
-      ''' here, so it stays unset in the result.
+      ''' Copies the render sun field by field, and Manual mirrors UsePosition. DateTime is copied
+      ''' from the sun as well.
       ''' </summary>
       Friend Shared Shadows Function [From](ByVal sun As Rhino.Render.Sun) As Attributes
         Dim result As Attributes = New Attributes()
@@ -513,6 +518,7 @@ Namespace Grasshopper.Rhinoceros.Render
         result.DaylightSavingEnabled = sun.DaylightSaving
         ' Stored as minutes, so 1 hour gives 60 and 2 hours give 120.
         result.DaylightSavingMinutes = (60 * sun.DaylightSavingHours)
+        result.DateTime = sun.DateTime
         Return result
       End Function
       Friend Shared Shadows Function [From](ByVal light As Rhino.Geometry.Light) As Attributes
