@@ -194,7 +194,7 @@ Namespace Grasshopper.Rhinoceros.Render
       If model_texture IsNot Nothing Then Return model_texture
 
       ' A Grasshopper colour becomes a single-colour texture holding that colour.
-      If GetType(GH_Colour).IsAssignableFrom(source.GetType) Then
+      If source IsNot Nothing AndAlso GetType(GH_Colour).IsAssignableFrom(source.GetType) Then
         Return Attributes.From(CType(CType(source, GH_Colour).Value, ColorRGBA))
       End If
 
