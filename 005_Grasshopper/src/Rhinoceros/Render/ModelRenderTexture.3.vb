@@ -33,7 +33,7 @@ Namespace Grasshopper.Rhinoceros.Render
 #End Region
 
     Friend Overrides Sub GetReferences(ByVal references As ISet(Of ModelContentId))
-      PushReference(Nothing, Me)
+      If Attribs.RuntimeId.HasValue Then references.Add(Attribs.RuntimeId.Value)
     End Sub
 
 #Region " ModelContentEnabler "
