@@ -115,7 +115,7 @@ Namespace Grasshopper.Rhinoceros.Render
 
     Friend Function AsRenderTexture() As RenderTexture
       ' Falls back to the texture of the unset instance, which may be Nothing.
-      Return If(Attribs.RenderTexture, Unset.AsRenderTexture)
+      Return If(Attribs.RenderTexture, Unset.Attribs.RenderTexture)
     End Function
 
     Friend Function ToRenderTexture(Optional target As RenderTexture = Nothing) As RenderTexture
