@@ -230,6 +230,7 @@ Namespace Grasshopper.Rhinoceros.Render
 #Region " Methods "
 
     Public Overloads Shared Function Cast(ByVal source As Object) As ModelRenderTexture
+      If source Is Nothing Then Return Nothing
       Dim target As ModelRenderTexture = ModelContent.Cast(Of Attributes, ModelRenderTexture)(source)
       If target IsNot Nothing Then
         Return target
