@@ -393,7 +393,8 @@ Namespace Grasshopper.Rhinoceros.Render
       End Operator
 
       ''' <summary>
-      ''' The result carries the projection and texture space read from the mapping.
+      ''' The result carries the mapping type, projection and texture space read from the mapping,
+      ''' together with the given channel and transform.
       ''' </summary>
       Friend Shared Function [From](ByVal textureMapping As Rhino.Render.TextureMapping, ByVal Optional channel As Integer? = Nothing, ByVal Optional xform As Rhino.Geometry.Transform? = Nothing, ByVal Optional document As Rhino.RhinoDoc = Nothing) As Attributes
         Dim result As Attributes = New Attributes()
@@ -401,6 +402,9 @@ Namespace Grasshopper.Rhinoceros.Render
         Dim space As Rhino.Render.TextureSpace = GetTextureSpaceType(textureMapping)
         result.Projection = CType(mappingProjection, Rhino.Render.Projection)
         result.TextureSpace = CType(space, Rhino.Render.TextureSpace)
+        result.MappingType = textureMapping.MappingType
+        result.Channel = channel
+        result.LocalTransform = xform
         Return result
       End Function
 
