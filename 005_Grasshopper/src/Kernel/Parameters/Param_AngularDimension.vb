@@ -168,9 +168,10 @@ Namespace Grasshopper.Kernel.Parameters
                 If nativeObject IsNot Nothing Then
                     ' The id starts as Guid.Empty and receives the new object's id through the
                     ' ByRef argument.
-                    nativeObject.BakeGeometry(doc, att, id)
-                    obj_ids.Add(id)
-                    count = count + 1
+                    If nativeObject.BakeGeometry(doc, att, id) Then
+                        obj_ids.Add(id)
+                        count = count + 1
+                    End If
                 End If
             Next
         End Sub
