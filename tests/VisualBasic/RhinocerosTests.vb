@@ -172,6 +172,19 @@ Public Class RhinocerosTests
   End Sub
 
   <Fact>
+  Public Sub ColourGradientReadsBackEachStopItWrote()
+    Dim gradient As New Rhino.Display.ColorGradient()
+    gradient.SetColorStops({New Rhino.Display.ColorStop(Color.Red, 0.0), New Rhino.Display.ColorStop(Color.Blue, 1.0)})
+    Dim chunk As New GH_LooseChunk("Gradient")
+    Call New DisplayColorGradient(gradient).Write(chunk)
+    Dim read As New DisplayColorGradient(New Rhino.Display.ColorGradient())
+    Assert.True(read.Read(chunk))
+    Dim stops As Rhino.Display.ColorStop() = read.Value.GetColorStops()
+    Assert.Equal({Color.Red.ToArgb(), Color.Blue.ToArgb()}, stops.Select(Function(s) s.Color.ToArgb()))
+    Assert.Equal({0.0, 1.0}, stops.Select(Function(s) s.Position))
+  End Sub
+
+  <Fact>
   Public Sub PrintWidthParamTakesNumbersAsWidths()
     Dim document As GH_Document = NewDocument()
     Dim numbers As New Param_Number()
