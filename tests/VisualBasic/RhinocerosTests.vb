@@ -172,6 +172,20 @@ Public Class RhinocerosTests
   End Sub
 
   <Fact>
+  Public Sub BakingACentermarkThatMakesNoObjectReportsNoId()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim marks As New Param_Centermark()
+    marks.PersistentData.Append(New GH_Centermark())
+    Dim document As GH_Document = NewDocument()
+    document.AddObject(marks, False)
+    document.NewSolution(False)
+
+    Dim ids As New List(Of Guid)
+    marks.BakeGeometry(host, host.CreateDefaultAttributes(), ids)
+    Assert.Empty(ids)
+  End Sub
+
+  <Fact>
   Public Sub ColourGradientReadsBackEachStopItWrote()
     Dim gradient As New Rhino.Display.ColorGradient()
     gradient.SetColorStops({New Rhino.Display.ColorStop(Color.Red, 0.0), New Rhino.Display.ColorStop(Color.Blue, 1.0)})
