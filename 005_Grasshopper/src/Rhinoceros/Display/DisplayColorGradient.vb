@@ -16,7 +16,7 @@ Namespace Grasshopper.Rhinoceros.Display
     ''' Builds from other.Value, so other must not be Nothing.
     ''' </summary>
     Public Sub New(other As DisplayColorGradient)
-      MyBase.New(other.Value)
+      MyBase.New(other.Value?.Duplicate())
     End Sub
     Public Overrides Function Duplicate() As IGH_Goo
       Return DuplicateColourGradient()
