@@ -64,6 +64,15 @@ Public Class RhinocerosModelTests
   End Sub
 
   <Fact>
+  Public Sub BakingANamedConstructionPlaneAddsItToTheHostTable()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim named As ModelNamedConstructionPlane = New ModelNamedConstructionPlane.Attributes() With {.Path = "Site", .CPlane = New ModelConstructionPlane(Plane.WorldYZ)}
+    Dim id As Guid
+    Assert.True(DirectCast(named, IGH_BakeAwareData).BakeGeometry(host, host.CreateDefaultAttributes(), id))
+    Assert.True(host.NamedConstructionPlanes.Find("Site") >= 0)
+  End Sub
+
+  <Fact>
   Public Sub DisplayModeOfABakedObjectIsFoundByNameOrAddedAsACopyOfShaded()
     Dim host As RhinoDoc = NewHostDocument()
     Dim modes As New Param_ModelDisplayMode()
