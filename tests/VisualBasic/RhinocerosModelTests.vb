@@ -73,6 +73,20 @@ Public Class RhinocerosModelTests
   End Sub
 
   <Fact>
+  Public Sub PurgingTrackingKeepsAViewWhoseTrackingMatchesItsViewport()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim viewport As Rhino.Display.RhinoViewport = host.Views.ActiveView.MainViewport
+    ' A tracking string as a push leaves it: cache name, three unset numbers, then the viewport id.
+    Dim tracking As String = $"Views{vbLf}{vbLf}{vbLf}{vbLf}{viewport.Id}{vbLf}"
+    viewport.SetUserString(".gh-tracking-key", tracking)
+    ' Reading the view enabler registers it, as loading the plug-in does.
+    Call GetType(ModelStandardViewport).GetField("SharedContentEnabler", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing)
+    Dim enabler As Type = GetType(ModelStandardViewport).Assembly.GetType("Grasshopper.Rhinoceros.ModelContentEnabler")
+    enabler.GetMethod("AuditTrackingInfo").Invoke(Nothing, {host, [Enum].Parse(enabler.GetNestedType("TrackingAction"), "Purge")})
+    Assert.Equal(tracking, viewport.GetUserString(".gh-tracking-key"))
+  End Sub
+
+  <Fact>
   Public Sub DisplayModeOfABakedObjectIsFoundByNameOrAddedAsACopyOfShaded()
     Dim host As RhinoDoc = NewHostDocument()
     Dim modes As New Param_ModelDisplayMode()
