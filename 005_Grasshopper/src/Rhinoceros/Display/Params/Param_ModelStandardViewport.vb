@@ -230,6 +230,7 @@ Public NotInheritable Class Param_ModelStandardViewport
                 ' Clear runtime messages
                 activeObject.ClearRuntimeMessages()
                 ClearRuntimeMessages()
+                If change.HasFlag(GH_RemoteIdChange.Deleted) Then AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, $"A referenced {TypeName} was deleted.")
 
                 ' Expire recipients
                 For Each recipient In Recipients
