@@ -238,6 +238,7 @@ Namespace Grasshopper.Rhinoceros.Display.Params
           ghSolving.ExpirePreview(False)
           ghSolving.ClearRuntimeMessages()
           ClearRuntimeMessages()
+          If change.HasFlag(GH_RemoteIdChange.Deleted) Then AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, $"A referenced {TypeName} was deleted.")
           For Each recipient As IGH_Param In Recipients : recipient.ExpireSolution(False) : Next
         Else
           ExpireSolution(False)
