@@ -120,4 +120,18 @@ Public Class RhinocerosModelTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub GradientPresetWithAJumpGivesTwoStopsInOrder()
+    Dim gradient As New Grasshopper.GUI.Gradient.GH_Gradient()
+    gradient.AddGrip(New Grasshopper.GUI.Gradient.GH_Grip(0.5, System.Drawing.Color.Red, System.Drawing.Color.Blue))
+    Dim stops As New Param_DisplayColorStop()
+    ' The preset is loaded as if its menu item were pressed.
+    Dim flags As System.Reflection.BindingFlags = System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic
+    GetType(Param_DisplayColorStop).GetMethod("Menu_SetPresetClicked", flags).Invoke(stops, {New Grasshopper.GUI.GH_GradientMenuItem() With {.Gradient = gradient}, New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.Left, 1, 0, 0, 0)})
+
+    Dim positions As Double() = stops.PersistentData.AllData(True).Cast(Of DisplayColorStop)().Select(Function(x) x.Value.Position).ToArray()
+    Assert.Equal(2, positions.Length)
+    Assert.True(positions(1) > positions(0))
+  End Sub
+
 End Class
