@@ -431,7 +431,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
           Using pattern = ToHatchPattern()
             Dim transform = graphics.Transform
             Try
-              graphics.TranslateTransform(bounds.X, bounds.Y)
+              graphics.TranslateTransform(bounds.X, bounds.Bottom)
               ' Preview geometry is y-up, so the y axis is flipped. The Finally restores the
               ' caller's transform even if drawing throws.
               graphics.ScaleTransform(1, -1)
@@ -543,7 +543,9 @@ Namespace Grasshopper.Rhinoceros.Drafting
             Dim comparer = If(reset, EquivalenceComparisons.DefaultEquivalence, EquivalenceComparisons.AlikeEquivalence)
             If Not comparer.Equivalents(modelContent.Attribs, CType(content, ModelHatchPattern).Attribs) Then
               Dim index = content.Index
-              content = modelContent.ToHatchPattern(If(reset, Nothing, content))
+              Dim pushAttributes = modelContent.ToAttributes()
+              pushAttributes._Path = path
+              content = New ModelHatchPattern(pushAttributes).ToHatchPattern(If(reset, Nothing, content))
               ' ToHatchPattern writes the attribute path, so the resolved, possibly unique, name
               ' is set again here.
               content.Name = CStr(path)
