@@ -172,7 +172,7 @@ Public NotInheritable Class ObjectRender : Inherits ModelValue
     End Function
 
     Public Overrides Function Equals(other As Object) As Boolean
-      Return Equals(If(TypeOf other Is Attributes, DirectCast(other, Attributes), Nothing))
+      Return TypeOf other Is Attributes AndAlso Equals(DirectCast(other, Attributes))
     End Function
     Public Overloads Function Equals(other As Attributes) As Boolean
       Dim c As IEqualityComparer = StructuralComparisons.StructuralEqualityComparer
