@@ -63,7 +63,7 @@ Namespace Grasshopper.Rhinoceros.Render
 
       Public Overrides Function Equals(ByVal other As Object) As Boolean
 
-        Return Equals(If(TypeOf other Is Attributes, DirectCast(other, Attributes), New Attributes))
+        Return TypeOf other Is Attributes AndAlso Equals(DirectCast(other, Attributes))
 
       End Function
 
