@@ -87,6 +87,14 @@ Public Class RhinocerosModelTests
   End Sub
 
   <Fact>
+  Public Sub DraftingLinetypeScaleCastsToANumber()
+    Dim drafting As New ObjectDrafting(New ObjectDrafting.Attributes() With {.LineScale = 2.5})
+    Dim number As Grasshopper.Kernel.Types.GH_Number = Nothing
+    Assert.True(drafting.CastTo(number))
+    Assert.Equal(2.5, number.Value)
+  End Sub
+
+  <Fact>
   Public Sub DisplayModeOfABakedObjectIsFoundByNameOrAddedAsACopyOfShaded()
     Dim host As RhinoDoc = NewHostDocument()
     Dim modes As New Param_ModelDisplayMode()
