@@ -1837,7 +1837,9 @@ Namespace Grasshopper.Rhinoceros.Model
 
         ' The object's own document takes precedence over the argument.
         document = If(rhinoObject.Document, document)
-        Return [From](document, rhinoObject.Attributes, GH_Convert.ObjRefToGeometry(New ObjRef(rhinoObject)))
+        Using reference As New ObjRef(rhinoObject)
+          Return [From](document, rhinoObject.Attributes, GH_Convert.ObjRefToGeometry(reference))
+        End Using
       End Function
 
       Friend Shared Function [From](document As RhinoDoc, objectAttributes As ObjectAttributes, geometry As GeometryBase) As Attributes
