@@ -142,4 +142,10 @@ Public Class RhinocerosModelTests
     Assert.True(positions(1) > positions(0))
   End Sub
 
+  <Fact>
+  Public Sub ModelObjectsWithoutGeometryCompareByTheirAttributes()
+    Dim label As New ModelObject.Attributes() With {.Path = "Label"}
+    Assert.True(label.Equals(New ModelObject.Attributes() With {.Path = "Label"}))
+  End Sub
+
 End Class
