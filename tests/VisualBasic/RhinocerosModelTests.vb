@@ -5,6 +5,7 @@ Imports Grasshopper.Rhinoceros.Display.Params
 Imports Grasshopper.Rhinoceros.Drafting
 Imports Grasshopper.Rhinoceros.Drafting.Params
 Imports Grasshopper.Rhinoceros.Model
+Imports Grasshopper.Rhinoceros.Model.Params
 Imports Grasshopper.Rhinoceros.Params
 Imports Rhino
 Imports Rhino.DocObjects
@@ -146,6 +147,20 @@ Public Class RhinocerosModelTests
   Public Sub ModelObjectsWithoutGeometryCompareByTheirAttributes()
     Dim label As New ModelObject.Attributes() With {.Path = "Label"}
     Assert.True(label.Equals(New ModelObject.Attributes() With {.Path = "Label"}))
+  End Sub
+
+  <Fact>
+  Public Sub CancellingTheManualEarthLocationPromptKeepsTheStoredAnchor()
+    NewHostDocument()
+    Dim anchors As New Param_EarthAnchorPoint()
+    anchors.PersistentData.Append(New ModelEarthAnchorPoint(New EarthAnchorPoint() With {.EarthBasepointLatitude = 47.5, .EarthBasepointLongitude = -122.25}))
+    Dim document As New GH_Document() With {.Enabled = True}
+    document.AddObject(anchors, False)
+    Dim menu As New System.Windows.Forms.ContextMenuStrip()
+    anchors.AppendMenuItems(menu)
+    ' Nothing is typed at the prompt, so it is cancelled.
+    menu.Items.OfType(Of System.Windows.Forms.ToolStripItem)().Single(Function(i) i.Text = "Set Earth coordinates manually").PerformClick()
+    Assert.Equal(47.5, anchors.PersistentData.Single().Latitude.Value)
   End Sub
 
 End Class
