@@ -424,9 +424,10 @@ Namespace Grasshopper.Rhinoceros
     End Function
 
     Private Shared Function RegionFromChar(ch As String, f As System.Drawing.Font, format As System.Drawing.StringFormat) As System.Drawing.Region
-      Dim path = New System.Drawing.Drawing2D.GraphicsPath()
-      path.AddString(ch.ToString(), f.FontFamily, CInt(f.Style), f.Size, System.Drawing.Point.Empty, format)
-      Return New System.Drawing.Region(path)
+      Using path = New System.Drawing.Drawing2D.GraphicsPath()
+        path.AddString(ch.ToString(), f.FontFamily, CInt(f.Style), f.Size, System.Drawing.Point.Empty, format)
+        Return New System.Drawing.Region(path)
+      End Using
     End Function
 
     Private Shared Function RegionsAreEqual(r1 As System.Drawing.Region, r2 As System.Drawing.Region) As Boolean
