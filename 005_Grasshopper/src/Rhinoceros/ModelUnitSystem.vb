@@ -532,6 +532,8 @@ Namespace Grasshopper.Rhinoceros
 
     Friend Shared Function IsMetric(us As UnitSystem) As Boolean
       Select Case us
+        Case UnitSystem.Angstroms
+          Return True
         Case UnitSystem.Nanometers
           Return True
         Case UnitSystem.Microns
