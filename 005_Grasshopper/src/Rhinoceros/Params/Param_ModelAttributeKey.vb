@@ -179,13 +179,13 @@ Namespace Grasshopper.Rhinoceros.Params
         End If
       End If
 
-      ' If a key is missing, BaseType falls back to "Model Object" and BaseProperty to an empty
-      ' string.
+      ' If a key is missing, BaseType falls back to "Model Object" and BaseProperty to the legacy
+      ' UserText setting, else an empty string.
       If Not reader.TryGetString("BaseType", BaseType) Then
         BaseType = "Model Object"
       End If
       If Not reader.TryGetString("BaseProperty", BaseProperty) Then
-        BaseProperty = String.Empty
+        BaseProperty = If(source = 1, "UserText", String.Empty)
       End If
 
       ' Without a stored flag, the current MutableNickName decides. This runs before MyBase.Read.
