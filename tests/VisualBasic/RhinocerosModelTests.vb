@@ -37,6 +37,16 @@ Public Class RhinocerosModelTests
   End Sub
 
   <Fact>
+  Public Sub TextureMappingIsWrittenToAFileAndReadBack()
+    Dim plane As Rhino.Render.TextureMapping = Rhino.Render.TextureMapping.CreatePlaneMapping(Rhino.Geometry.Plane.WorldXY, New Interval(0, 1), New Interval(0, 1), New Interval(0, 1))
+    Dim chunk As New GH_IO.Serialization.GH_LooseChunk("Mapping")
+    Assert.True(DirectCast(New Grasshopper.Rhinoceros.Render.ModelTextureMapping(plane), GH_IO.GH_ISerializable).Write(chunk))
+    Dim read As New Grasshopper.Rhinoceros.Render.ModelTextureMapping()
+    Assert.True(DirectCast(read, GH_IO.GH_ISerializable).Read(chunk))
+    Assert.Equal(Rhino.Render.TextureMappingType.PlaneMapping, read.ToAttributes().MappingType.Value)
+  End Sub
+
+  <Fact>
   Public Sub LinetypeIsBakedIntoTheHostTableAndReadBackFromAnObjectUsingIt()
     Dim host As RhinoDoc = NewHostDocument()
     Dim linetypes As New Param_ModelLinetype()
