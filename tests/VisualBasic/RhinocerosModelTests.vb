@@ -47,6 +47,17 @@ Public Class RhinocerosModelTests
   End Sub
 
   <Fact>
+  Public Sub CustomUnitSystemKeepsItsNameInTheHostAndUnknownNamesDoNotCast()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim cubits As New ModelUnitSystem(New ModelUnitSystem.Value(UnitSystem.CustomUnitSystem, "Cubits", 1.0))
+    cubits.AdjustDocumentUnitSystem(host, ActiveSpace.ModelSpace)
+    Dim name As String = Nothing, meters As Double
+    Assert.True(host.GetCustomUnitSystem(True, name, meters))
+    Assert.Equal("Cubits", name)
+    Assert.Null(ModelUnitSystem.Cast("Furlongs"))
+  End Sub
+
+  <Fact>
   Public Sub LinetypeIsBakedIntoTheHostTableAndReadBackFromAnObjectUsingIt()
     Dim host As RhinoDoc = NewHostDocument()
     Dim linetypes As New Param_ModelLinetype()
