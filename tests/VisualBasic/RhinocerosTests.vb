@@ -199,6 +199,17 @@ Public Class RhinocerosTests
   End Sub
 
   <Fact>
+  Public Sub AttributeKeyFromAnOlderFileKeepsItsUserTextExpression()
+    ' Older files store only a source byte, where 1 stands for the objects' user text.
+    Dim chunk As New GH_LooseChunk("Key")
+    Call New Param_ModelAttributeKey().Write(chunk)
+    chunk.SetByte("AttributesSource", 1)
+    Dim read As New Param_ModelAttributeKey()
+    read.Read(chunk)
+    Assert.Equal("UserText", read.BaseProperty)
+  End Sub
+
+  <Fact>
   Public Sub PrintWidthParamTakesNumbersAsWidths()
     Dim document As GH_Document = NewDocument()
     Dim numbers As New Param_Number()
