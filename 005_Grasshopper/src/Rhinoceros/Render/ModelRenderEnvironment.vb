@@ -244,6 +244,7 @@ Public NotInheritable Class ModelRenderEnvironment : Inherits ModelRenderContent
 #End Region
 
   Public Shared Shadows Function Cast(source As Object) As ModelRenderEnvironment
+    If source Is Nothing Then Return Nothing
 
     Dim result As ModelRenderEnvironment = ModelContent.Cast(Of Attributes, ModelRenderEnvironment)(source)
     If result IsNot Nothing Then Return result
