@@ -144,6 +144,7 @@ Namespace Grasshopper.Rhinoceros.Render
       Return If(attributes Is Nothing, Nothing, New ModelRenderSun(attributes))
     End Operator
     Public Shared Shadows Function Cast(source As Object) As ModelRenderSun
+      If source Is Nothing Then Return Nothing
       Dim sun = ModelContent.Cast(Of Attributes, ModelRenderSun)(source)
       If sun IsNot Nothing Then Return sun
       ' A GH_Light converts only when it is a sun light. It then becomes a manual sun defined by
