@@ -363,6 +363,7 @@ Namespace Grasshopper.Rhinoceros.Render
 
 
     Public Shared Shadows Function Cast(source As Object) As ModelRenderMaterial
+      If source Is Nothing Then Return Nothing
 
       ' Cast to ModelRenderMaterial.
       Dim model As ModelRenderMaterial = ModelContent.Cast(Of Attributes, ModelRenderMaterial)(source)
