@@ -184,4 +184,11 @@ Public Class RhinocerosModelTests
     Assert.Equal(47.5, anchors.PersistentData.Single().Latitude.Value)
   End Sub
 
+  <Fact>
+  Public Sub TextureSlotReadsTheSlotAmountAsAFraction()
+    Dim material As Rhino.Render.RenderContent = Rhino.Render.RenderContentType.NewContentFromTypeId(Rhino.Render.ContentUuids.BasicMaterialType)
+    material.SetChildSlotAmount("bitmap-texture", 50.0, Rhino.Render.RenderContent.ChangeContexts.Program)
+    Assert.Equal(0.5, New Grasshopper.Rhinoceros.Render.ModelTextureSlot(material, "bitmap-texture").Amount.Value, 6)
+  End Sub
+
 End Class
