@@ -191,4 +191,12 @@ Public Class RhinocerosModelTests
     Assert.Equal(0.5, New Grasshopper.Rhinoceros.Render.ModelTextureSlot(material, "bitmap-texture").Amount.Value, 6)
   End Sub
 
+  <Fact>
+  Public Sub AmbientLightCastsToASkylight()
+    Dim ambient As New Light() With {.LightStyle = LightStyle.Ambient, .IsEnabled = False}
+    Dim skylight = Grasshopper.Rhinoceros.Render.ModelRenderSkylight.Cast(New Grasshopper.Kernel.Types.GH_Light(ambient))
+    Assert.NotNull(skylight)
+    Assert.False(skylight.Enabled.Value)
+  End Sub
+
 End Class
