@@ -496,7 +496,7 @@ Namespace Grasshopper.Rhinoceros
             Catch ex As Exception
                 writer.AddMessage(ex.Message, GH_Message_Type.error)
             End Try
-            writer.RemoveChunk(name)
+            If index < 0 Then writer.RemoveChunk(name) Else writer.RemoveChunk(name, index)
             Return False
         End Function
         Private Shared Function Read(Of T As {GH_ISerializable})(reader As GH_IReader, name As String, index As Integer, <Out> ByRef serializable As T) As Boolean
