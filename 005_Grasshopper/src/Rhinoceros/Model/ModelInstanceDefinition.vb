@@ -51,7 +51,7 @@ Namespace Grasshopper.Rhinoceros.Model
             Dim bbox = BoundingBox.Empty
 
             For Each obj In Objects
-                bbox.Union(obj.GetBoundingBox(xform))
+                bbox.Union(If(obj?.GetBoundingBox(xform), BoundingBox.Empty))
             Next
 
             Return bbox
@@ -64,7 +64,7 @@ Namespace Grasshopper.Rhinoceros.Model
                 Dim bbox = BoundingBox.Empty
 
                 For Each obj In Objects
-                    bbox.Union(obj.BoundingBox)
+                    bbox.Union(If(obj?.BoundingBox, BoundingBox.Empty))
                 Next
 
                 Return bbox
