@@ -199,4 +199,13 @@ Public Class RhinocerosModelTests
     Assert.False(skylight.Enabled.Value)
   End Sub
 
+  <Fact>
+  Public Sub BlockDefinitionWithAMissingObjectTakesTheBoxOfTheOthers()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim dot As New ModelObject(host, host.CreateDefaultAttributes(), New Point(New Point3d(5, 5, 5)))
+    Dim block As ModelInstanceDefinition = CType(New ModelInstanceDefinition.Attributes() With {.Path = "Block", .Objects = {dot, Nothing}}, ModelInstanceDefinition)
+    Assert.Equal(New Point3d(5, 5, 5), block.GetBoundingBox(Transform.Identity).Min)
+    Assert.Equal(New Point3d(5, 5, 5), block.BoundingBox.Max)
+  End Sub
+
 End Class
