@@ -83,15 +83,7 @@ Public Class GH_YakDownloadForm
         Dim project = Await client.Search("guid:" & item.Id.ToString)
         ' Exactly one match is required. Zero or several matches count as not found.
         If project.Length = 1 Then
-          Try
-            Await client.Install(project(0).Name, project(0).Version, progress)
-          Catch ex As ApiException
-            notfound += 1
-            If Not Me.Cancelled Then
-              Me.TextBox.AppendText(ex.Message & Environment.NewLine)
-              Me.TextBox.ScrollToCaret()
-            End If
-          End Try
+          Await client.Install(project(0).Name, project(0).Version, progress)
         Else
           notfound += 1
           Me.TextBox.AppendText(String.Format("Couldn't find {0} ({1})", item.Name, If(item.Version, "")) & Environment.NewLine)
