@@ -618,10 +618,6 @@ DontDoAnything:
           SelectedIndex = index
 
 EndOfDragDrop:
-          m_dragdown = Point.Empty
-          m_dragindex = -1
-          m_draginit = False
-          m_dragging = False
 
         End If
 
