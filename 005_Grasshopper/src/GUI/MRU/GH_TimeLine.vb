@@ -84,13 +84,7 @@ Namespace Grasshopper.GUI.MRU
       CreateSpans()
       PopulateSpans(entries)
       LayoutSpans()
-      If IsHandleCreated Then
-        For Each span In m_spans
-          For Each entry In span.Entries
-            entry.ResolveFileState()
-          Next
-        Next
-      End If
+      If IsHandleCreated Then ResolveFileStates()
     End Sub
 
     ''' <summary>
@@ -307,15 +301,20 @@ Namespace Grasshopper.GUI.MRU
     End Property
 
     ''' <summary>
-    ''' File existence is checked here, and in SetupTimeline once the handle exists. Each entry starts its own background thread and
-    ''' repaints the panel when the check finishes.
+    ''' File existence is checked only here, when the handle is created or the timeline is set up
+    ''' after that. Each entry starts its own background thread and repaints the panel when the
+    ''' check finishes.
     ''' </summary>
-    Private Sub GH_TimeLine_HandleCreated(sender As Object, e As EventArgs) Handles Me.HandleCreated
+    Private Sub ResolveFileStates()
       For Each span In m_spans
         For Each entry In span.Entries
           entry.ResolveFileState()
         Next
       Next
+    End Sub
+
+    Private Sub GH_TimeLine_HandleCreated(sender As Object, e As EventArgs) Handles Me.HandleCreated
+      ResolveFileStates()
 
       CreateTooltip()
     End Sub
