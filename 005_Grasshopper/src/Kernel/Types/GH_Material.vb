@@ -261,8 +261,9 @@ Namespace Grasshopper.Kernel.Types
       'Attempt to set from string.
       Dim tsSrc As String = Nothing
       If GH_Convert.ToString(source, tsSrc, GH_Conversion.Primary) Then
-        ' A Guid in text form is retried as a Guid, so it is never matched as a material name.
-        If Guid.TryParse(tsSrc, guSrc) Then Return String.IsNullOrWhiteSpace(SetFromRdkId(guSrc))
+        ' A Guid in text form was already tried as a Guid above, so it is never matched as a
+        ' material name.
+        If Guid.TryParse(tsSrc, guSrc) Then Return False
         If String.IsNullOrWhiteSpace(SetFromRdkName(tsSrc)) Then Return True
         If String.IsNullOrWhiteSpace(SetFromRdkXml(tsSrc)) Then Return True
         If String.IsNullOrWhiteSpace(SetFromRmtlFile(tsSrc)) Then Return True
