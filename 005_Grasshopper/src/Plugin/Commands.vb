@@ -655,16 +655,15 @@ ShowEditorNow:
             File.Delete(m_icon_path)
           End If
           obj.Icon_24x24.Save(m_icon_path)
+
+          ' The icon path is made relative for html links.
+          m_icon_path = String.Format("{0}.{1}.{2}.png", m_category, m_subcategory, m_uuid)
+          m_icon_path = StripInvalidPathChars(m_icon_path)
         End If
 
         ' Alter path data to be relative for html links.
         m_html_path = String.Format("{0}.{1}.{2}.htm", m_category, m_subcategory, m_uuid)
         m_html_path = StripInvalidPathChars(m_html_path)
-
-        If (obj.Icon_24x24 IsNot Nothing) Then
-          m_icon_path = String.Format("{0}.{1}.{2}.png", m_category, m_subcategory, m_uuid)
-          m_icon_path = StripInvalidPathChars(m_icon_path)
-        End If
 
         Return True
       Catch ex As Exception
