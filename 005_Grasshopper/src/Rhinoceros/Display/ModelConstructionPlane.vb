@@ -560,7 +560,6 @@ Namespace Grasshopper.Rhinoceros.Display
 
     Private ReadOnly Property ClippingBox As BoundingBox Implements Kernel.IGH_PreviewData.ClippingBox
       Get
-        If Not IsValid Then Return BoundingBox.Unset
         Return IGH_GeometricGoo_Boundingbox
       End Get
     End Property
