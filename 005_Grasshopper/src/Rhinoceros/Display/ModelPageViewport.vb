@@ -339,7 +339,6 @@ Public NotInheritable Class ModelPageViewport : Inherits ModelViewport
   Protected Overrides Function RenderItem(graphics As Graphics, area As RectangleF, alpha As Integer) As Boolean
     If Not IsValid Then Return False
     If Not Id.HasValue Then Return False
-    If Not Attribs.RuntimeId.HasValue Then Return False
 
     Dim rhinoPageView As RhinoPageView = TryCast(Attribs.RuntimeId.Value.Document.Views.Find(Attribs.RuntimeId.Value.ContentId), RhinoPageView)
     If rhinoPageView Is Nothing Then Return False
