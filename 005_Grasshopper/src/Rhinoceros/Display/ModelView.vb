@@ -155,11 +155,6 @@ Namespace Grasshopper.Rhinoceros.Display
     Private Shared Function ToPoint4d(ByVal plane As Plane) As Point4d
       Return ToPoint4d(plane.GetPlaneEquation())
     End Function
-    Private Shared Function FrustumPlaneEquals(ByVal a As Plane, ByVal b As Plane) As Boolean
-      Dim p = ToPoint4d(a), q = ToPoint4d(b)
-      Return Math.Abs(p.X - q.X) <= ZeroTolerance AndAlso Math.Abs(p.Y - q.Y) <= ZeroTolerance AndAlso
-             Math.Abs(p.Z - q.Z) <= ZeroTolerance AndAlso Math.Abs(p.W - q.W) <= ZeroTolerance
-    End Function
 
     Private Overloads Shared Function Equals(ByVal x As ViewportInfo, ByVal y As ViewportInfo) As Boolean
       ' Cheap flag checks run before the tolerance comparisons.
@@ -190,10 +185,10 @@ Namespace Grasshopper.Rhinoceros.Display
       If Not x.CameraX.EpsilonEquals(y.CameraX, ZeroTolerance) Then Return False
       If Not x.CameraY.EpsilonEquals(y.CameraY, ZeroTolerance) Then Return False
       If Not ToPoint3d(x.GetViewScale()).EpsilonEquals(ToPoint3d(y.GetViewScale()), ZeroTolerance) Then Return False
-      If Not FrustumPlaneEquals(x.FrustumLeftPlane, y.FrustumLeftPlane) Then Return False
-      If Not FrustumPlaneEquals(x.FrustumRightPlane, y.FrustumRightPlane) Then Return False
-      If Not FrustumPlaneEquals(x.FrustumBottomPlane, y.FrustumBottomPlane) Then Return False
-      If Not FrustumPlaneEquals(x.FrustumTopPlane, y.FrustumTopPlane) Then Return False
+      If Not ToPoint4d(x.FrustumLeftPlane).EpsilonEquals(ToPoint4d(y.FrustumLeftPlane), ZeroTolerance) Then Return False
+      If Not ToPoint4d(x.FrustumRightPlane).EpsilonEquals(ToPoint4d(y.FrustumRightPlane), ZeroTolerance) Then Return False
+      If Not ToPoint4d(x.FrustumBottomPlane).EpsilonEquals(ToPoint4d(y.FrustumBottomPlane), ZeroTolerance) Then Return False
+      If Not ToPoint4d(x.FrustumTopPlane).EpsilonEquals(ToPoint4d(y.FrustumTopPlane), ZeroTolerance) Then Return False
       Return True
     End Function
 
