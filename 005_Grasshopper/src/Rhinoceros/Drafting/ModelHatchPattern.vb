@@ -545,10 +545,8 @@ Namespace Grasshopper.Rhinoceros.Drafting
               Dim index = content.Index
               Dim pushAttributes = modelContent.ToAttributes()
               pushAttributes._Path = path
+              ' ToHatchPattern writes the attribute path, here the resolved, possibly unique, name.
               content = New ModelHatchPattern(pushAttributes).ToHatchPattern(If(reset, Nothing, content))
-              ' ToHatchPattern writes the attribute path, so the resolved, possibly unique, name
-              ' is set again here.
-              content.Name = CStr(path)
               If Not context.Target.HatchPatterns.Modify(content, index, True) Then Return False
               content = context.Target.HatchPatterns.Item(index)
             End If
