@@ -166,18 +166,10 @@ Namespace Grasshopper.Rhinoceros.Params
     End Function
 
     Public Overrides Function Read(ByVal reader As GH_IReader) As Boolean
+      ' An older file stores only an "AttributesSource" byte, where 1 selects the UserText property
+      ' and any other value selects none.
       Dim source As Byte
-      ' A stored "AttributesSource" byte of 1 selects the UserText property, and any other value
-      ' selects none.
-      If reader.TryGetByte("AttributesSource", source) Then
-        If source = 1 Then
-          BaseType = "Model Object"
-          BaseProperty = "UserText"
-        Else
-          BaseType = "Model Object"
-          BaseProperty = String.Empty
-        End If
-      End If
+      reader.TryGetByte("AttributesSource", source)
 
       ' If a key is missing, BaseType falls back to "Model Object" and BaseProperty to the legacy
       ' UserText setting, else an empty string.
