@@ -502,15 +502,12 @@ Namespace Grasshopper.Kernel.Data
 
       If D.ContainsKey(key) Then Return
       D.Add(key, True)
+      If key < 0.001 Then Return
 
       Dim pen As New Pen(Color.FromArgb(50, 0, 0, 0), e.vp.ZoomInverse)
       pen.StartCap = LineCap.RoundAnchor
       pen.EndCap = LineCap.RoundAnchor
 
-      If key < 0.001 Then
-        pen.Dispose()
-        Return
-      End If
       Dim edge As Single = Convert.ToSingle(key)
       Dim box As RectangleF = e.RadialBox(edge)
       Dim shave_degrees As Integer = 20
