@@ -225,13 +225,11 @@ Namespace Grasshopper.Kernel
       ' Region.IsEmpty needs a Graphics for its coordinate space. Without one from the active
       ' canvas, the answer is false, meaning not crossing.
       Dim gr As System.Drawing.Graphics = GH_InstanceServer.ActiveCanvas.GetGraphicsObject(True)
-      If (gr Is Nothing) Then
-        If (fuzz > 0) Then fillPath.Dispose()
-        fillRegion.Dispose()
-        Return False
+      Dim ans As Boolean = False
+      If (gr IsNot Nothing) Then
+        ans = Not fillRegion.IsEmpty(gr)
+        gr.Dispose()
       End If
-      Dim ans As Boolean = Not fillRegion.IsEmpty(gr)
-      gr.Dispose()
 
       ' Only the widened clone is disposed here; the caller keeps ownership of the path passed in.
       If (fuzz > 0) Then fillPath.Dispose()
