@@ -424,15 +424,14 @@ Namespace Grasshopper.Kernel.Data
     End Function
     Private Function ParseRange(ByVal seg As String, ByVal b_invert As Boolean, ByRef msg As String) As GH_PatternElement
       ' The first '-' after the first character separates the bounds, so either bound may be
-      ' negative, and exactly two non-empty bounds must remain. The MIN and MAX keywords
-      ' stand for the integer limits.
+      ' negative. The lower bound is never empty; a missing '-' or an empty upper bound is
+      ' refused. The MIN and MAX keywords stand for the integer limits.
       Dim cut As Integer = seg.IndexOf("-"c, 1)
-      Dim stuff() As String = New String() {}
-      If (cut > 0) Then stuff = New String() {seg.Substring(0, cut), seg.Substring(cut + 1)}
-      If (stuff.Length <> 2) OrElse (stuff(0).Length = 0) OrElse (stuff(1).Length = 0) Then
+      If (cut < 0) OrElse (cut = seg.Length - 1) Then
         msg = "A Range must be defined by two integers: [A-B]"
         Return Nothing
       End If
+      Dim stuff() As String = New String() {seg.Substring(0, cut), seg.Substring(cut + 1)}
 
       Dim i_lower As Integer = -1
       Select Case stuff(0).ToUpperInvariant
