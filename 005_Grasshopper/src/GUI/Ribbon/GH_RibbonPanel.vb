@@ -99,16 +99,13 @@ Namespace Grasshopper.GUI.Ribbon
 
     Public Overloads Function Contains(ByVal id As Guid,
                              exposure As GH_Exposure) As Boolean
-      ' A plain dropdown exposure is matched as octonary Or dropdown, the same mapping
-      ' PerformLayout uses. Other exposures, obscure flag included, must match exactly.
-      If exposure = GH_Exposure.dropdown Then _
-        exposure = GH_Exposure.octonary Or GH_Exposure.dropdown
+      ' A plain dropdown exposure is matched as octonary Or dropdown on both sides, the same
+      ' mapping PerformLayout uses. Other exposures, obscure flag included, must match exactly.
+      exposure = DropdownAsOctonary(exposure)
 
       For Each item As GH_RibbonItem In m_items
         If item.Proxy.Guid <> id Then Continue For
-        Dim itemExposure As GH_Exposure = item.Proxy.Exposure
-        If itemExposure = GH_Exposure.dropdown Then itemExposure = GH_Exposure.octonary Or GH_Exposure.dropdown
-        If itemExposure <> exposure Then Continue For
+        If DropdownAsOctonary(item.Proxy.Exposure) <> exposure Then Continue For
         Return True
       Next
       Return False
@@ -119,6 +116,14 @@ Namespace Grasshopper.GUI.Ribbon
       cReg.Y = cReg.Bottom - GH_RibbonPainter.PanelBarHeight
       cReg.Height = GH_RibbonPainter.PanelBarHeight
       Return cReg
+    End Function
+    ''' <summary>
+    ''' Maps a plain dropdown exposure to octonary Or dropdown; any other exposure is returned
+    ''' unchanged.
+    ''' </summary>
+    Private Shared Function DropdownAsOctonary(ByVal exposure As GH_Exposure) As GH_Exposure
+      If exposure = GH_Exposure.dropdown Then Return GH_Exposure.octonary Or GH_Exposure.dropdown
+      Return exposure
     End Function
     Private Function IdenticalExposure(ByVal A As GH_Exposure, ByVal B As GH_Exposure) As Boolean
       If A = B Then Return True
@@ -159,7 +164,7 @@ Namespace Grasshopper.GUI.Ribbon
         ' rest keep the empty region set above and stay out of VisibleItems.
         If (CInt(pExposure) < 65536) OrElse CentralSettings.RibbonShowObscure Then
           'Visible
-          If pExposure = GH_Exposure.dropdown Then pExposure = GH_Exposure.octonary Or GH_Exposure.dropdown
+          pExposure = DropdownAsOctonary(pExposure)
 
           'Check if a new section has appeared.
           If Not IdenticalExposure(last_Exposure, proxy.Exposure) Then
