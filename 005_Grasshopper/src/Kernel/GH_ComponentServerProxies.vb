@@ -140,14 +140,10 @@ Namespace Grasshopper.Kernel
       twin.m_obsolete = Obsolete
       twin.m_compliant = SDKCompliant
       Dim img As Bitmap = m_icon.Value
-      If img IsNot Nothing Then
-        img = CType(img.Clone(), Bitmap)
-        twin.m_icon = New Lazy(Of Bitmap)(Function() img)
-        ' Forces the twin's Lazy at once, so it already holds the cloned bitmap.
-        img = twin.m_icon.Value
-      Else
-        twin.m_icon = New Lazy(Of Bitmap)(Function() Nothing)
-      End If
+      If img IsNot Nothing Then img = CType(img.Clone(), Bitmap)
+      twin.m_icon = New Lazy(Of Bitmap)(Function() img)
+      ' Forces the twin's Lazy at once, so it already holds the cloned bitmap (or Nothing).
+      img = twin.m_icon.Value
       Return twin
     End Function
 
