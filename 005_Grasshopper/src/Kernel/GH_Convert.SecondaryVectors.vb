@@ -548,13 +548,9 @@ Namespace Grasshopper.Kernel
       If (g = GH_TypeLib.id_gh_instancereference) Then
         Dim gh_ir As GH_InstanceReference = DirectCast(data, GH_InstanceReference)
         Dim ir As Rhino.Geometry.InstanceReferenceGeometry = gh_ir.Value
-        Dim xform As Transform
-        If ir Is Nothing Then
-          ' A missing instance geometry has no transformation to give a plane.
-          Return False
-        Else
-          xform = ir.Xform
-        End If
+        ' A missing instance geometry has no transformation to give a plane.
+        If ir Is Nothing Then Return False
+        Dim xform As Transform = ir.Xform
         rc = Plane.WorldXY
         rc.Transform(xform)
         Return True
