@@ -396,8 +396,8 @@ Namespace Grasshopper.Kernel.Components
     ''' returns if the editor is gone, and otherwise marshals the expiry onto the UI thread.
     ''' </summary>
     Private Sub TimerCallback(ByVal state As Object)
+      ' The one-argument Timer constructor in EnsureTimer passes the timer itself as state.
       Dim timer As Threading.Timer = TryCast(state, Threading.Timer)
-      If (timer Is Nothing) Then Return
       Try
         timer.Change(-1, -1)
       Catch ex As System.ObjectDisposedException
