@@ -532,7 +532,7 @@ Public NotInheritable Class GH_ComponentServer
       If Not info.IsDotNet Then Continue For
 
       Dim loadLpOk As Boolean = True
-      ' Continues only when IsLoadProtected returns True with a True out value, as in the
+      ' Proceeds only when IsLoadProtected returns True with a True out value, as in the
       ' startup scan in ExternalFiles.
       If Not info.IsLoadProtected(loadLpOk) OrElse Not loadLpOk Then Continue For
 
