@@ -288,17 +288,16 @@ Namespace Grasshopper.Kernel.Parameters
 
     Private Sub IGH_AutocompleteAwareParam_SourceWireConnected(source As IGH_Param) Implements IGH_AutocompleteAwareParam.SourceWireConnected
       If Me.HasNamedValues AndAlso TypeOf source Is GH_ValueList Then
-        DirectCast(source, GH_ValueList).ListItems.Clear()
         Me.PopulateValueList(DirectCast(source, GH_ValueList))
       End If
     End Sub
 
     ''' <summary>
-    ''' Each value is the hex colour wrapped in double quotes, so it is a string literal. Items are
-    ''' appended, and whatever item is first gets selected, which is an older one if the list was
-    ''' not empty.
+    ''' Each value is the hex colour wrapped in double quotes, so it is a string literal. The list
+    ''' is cleared first, so it holds only the named values, and the first of them is selected.
     ''' </summary>
     Private Sub PopulateValueList(list As GH_ValueList)
+      list.ListItems.Clear()
 
       For Each namedItem In m_namedValues
         list.ListItems.Add(New GH_ValueListItem(namedItem.Name, $"""{GH_Format.FormatColourHex(namedItem.Value)}"""))
@@ -341,8 +340,6 @@ Namespace Grasshopper.Kernel.Parameters
       If Me.HasNamedValues Then
 
         Dim valueList As New GH_ValueList()
-        ' Cleared so the list holds only the named values, with the first of them selected.
-        valueList.ListItems.Clear()
         Me.PopulateValueList(valueList)
         source = valueList
 

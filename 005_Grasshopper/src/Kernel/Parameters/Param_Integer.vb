@@ -500,7 +500,6 @@ Namespace Grasshopper.Kernel.Parameters
       ' Only value lists (when there are named values) and number sliders are populated. Other
       ' sources are left untouched.
       If HasNamedValues AndAlso TypeOf source Is GH_ValueList Then
-        DirectCast(source, GH_ValueList).ListItems.Clear()
         PopulateValueList(DirectCast(source, GH_ValueList))
       End If
 
@@ -509,10 +508,12 @@ Namespace Grasshopper.Kernel.Parameters
     End Sub
 
     ''' <summary>
-    ''' Populates a value list with named values.
+    ''' Replaces the items of a value list with the named values.
     ''' </summary>
     ''' <param name="list"></param>
     Private Sub PopulateValueList(list As GH_ValueList)
+      list.ListItems.Clear()
+
       ' Find current value.
       Dim currentValue As Integer? = Nothing
 
@@ -530,7 +531,6 @@ Namespace Grasshopper.Kernel.Parameters
         If currentValue.HasValue AndAlso currentValue.Value = namedValue.Value Then
           listItem.Selected = True
         End If
-        ' Items are appended to the existing list, so a new list is cleared first.
         list.ListItems.Add(listItem)
       Next
 
@@ -608,7 +608,6 @@ Namespace Grasshopper.Kernel.Parameters
           ' The value list starts with an empty nickname, and the slider takes this parameter's
           ' Name.
           Dim source = New GH_ValueList() With {.NickName = String.Empty}
-          source.ListItems.Clear()
           PopulateValueList(source)
           source_object = source
         ElseIf fake_proxy.Guid = New Guid("{57DA07BD-ECAB-415d-9D86-AF36D7073ABC}") Then

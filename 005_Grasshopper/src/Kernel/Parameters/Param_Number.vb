@@ -659,12 +659,12 @@ Namespace Grasshopper.Kernel.Parameters
 
     Private Sub SourceWireConnected(source As IGH_Param) Implements IGH_AutocompleteAwareParam.SourceWireConnected
       If (Me.HasNamedValues AndAlso TypeOf source Is GH_ValueList) Then
-        DirectCast(source, GH_ValueList).ListItems.Clear()
         Me.PopulateValueList(source)
       End If
       If (TypeOf source Is GH_NumberSlider) Then Me.PopulateNumberSlider(source)
     End Sub
     Private Sub PopulateValueList(list As GH_ValueList)
+      list.ListItems.Clear()
       Dim persistent_value As Double? = Nothing
 
       ' A single collected value preselects the matching preset. If it matches none, nothing is
@@ -752,8 +752,6 @@ Namespace Grasshopper.Kernel.Parameters
 
         If (tool_proxy.Guid = New Guid("00027467-0d24-4fa7-b178-8dc0ac5f42ec")) Then
           Dim item = New GH_ValueList() With {.NickName = String.Empty}
-          ' The list is cleared first because PopulateValueList only appends.
-          item.ListItems.Clear()
           PopulateValueList(item)
           proxy_instance = item
         ElseIf (tool_proxy.Guid = New Guid("{57da07bd-ecab-415d-9d86-af36d7073abc}")) Then
