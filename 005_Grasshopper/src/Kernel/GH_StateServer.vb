@@ -249,8 +249,6 @@ Namespace Grasshopper.Kernel
       For i As Integer = 0 To Me.Count - 1
         Dim item As GH_State = MyBase.Item(i)
         If item.Name.Equals(name, StringComparison.Ordinal) Then
-          restored_objects = 0
-          missing_objects = 0
           Return RestoreState(i, restored_objects, missing_objects)
         End If
       Next
@@ -263,12 +261,14 @@ Namespace Grasshopper.Kernel
     End Function
 
     ''' <summary>
-    ''' An out-of-range index throws from the List indexer. Objects that are absent or not
-    ''' IGH_StateAwareObject are counted as missing and skipped. Returns True whenever the index is
-    ''' valid. No undo record is made here.
+    ''' An out-of-range index throws from the List indexer. Both counts start from zero. Objects
+    ''' that are absent or not IGH_StateAwareObject are counted as missing and skipped. Returns True
+    ''' whenever the index is valid. No undo record is made here.
     ''' </summary>
     Public Function RestoreState(ByVal index As Integer, ByVal recompute As Boolean, ByRef restored_objects As Integer, ByRef missing_objects As Integer) As Boolean
       Dim state As GH_State = Me(index)
+      restored_objects = 0
+      missing_objects = 0
       For i As Integer = 0 To state.StateCount - 1
         Dim id As Guid = state.StateData.Keys(i)
         Dim val As String = state.StateData.Values(i)
