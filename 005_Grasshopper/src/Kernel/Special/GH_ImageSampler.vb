@@ -996,16 +996,17 @@ Namespace Grasshopper.Kernel.Special
         If paths IsNot Nothing Then
           For Each path As String In paths
             If IO.File.Exists(path) Then
-              ' Assigning through the property also rebuilds the watcher.
-              Me.ImageFilePath = path
+              m_filePath = path
               Exit For
             End If
           Next
         End If
       Else
         reader.TryGetString("FilePath", m_filePath)
-        UpdateWatcher()
       End If
+      ' The watcher is rebuilt once for whichever path was read. Auto-update is still on at this
+      ' point, because the stored AutoUpdate flag is read only below.
+      UpdateWatcher()
 
       ' Set simple properties.
       reader.TryGetBoolean("SaveInFile", m_saveInFile)
