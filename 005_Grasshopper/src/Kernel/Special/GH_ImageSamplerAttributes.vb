@@ -14,6 +14,12 @@ Namespace Grasshopper.Kernel.Special
   Public Class GH_ImageSamplerAttributes
     Inherits GH_Attributes(Of GH_ImageSampler)
 
+    ''' <summary>
+    ''' Loaded once and shared by every instance, so the checker tile is not decoded on every
+    ''' paint.
+    ''' </summary>
+    Private Shared ReadOnly m_checkerTile As Bitmap = My.Resources.Res_GUI.Alpha_Background_20x20
+
     Public Sub New(ByVal owner As GH_ImageSampler)
       MyBase.New(owner)
     End Sub
@@ -59,7 +65,7 @@ Namespace Grasshopper.Kernel.Special
           End Using
 
           Dim box As Rectangle = GH_Convert.ToRectangle(ContentBox)
-          Using tile As Bitmap = My.Resources.Res_GUI.Alpha_Background_20x20, checker As New TextureBrush(tile, WrapMode.Tile)
+          Using checker As New TextureBrush(m_checkerTile, WrapMode.Tile)
             checker.TranslateTransform(0.5F * (box.Left + box.Right), 0.5F * (box.Top + box.Bottom))
             checker.ScaleTransform(canvas.Viewport.ZoomInverse, canvas.Viewport.ZoomInverse)
             graphics.FillRectangle(checker, box)

@@ -19,6 +19,11 @@ Namespace Grasshopper.Kernel.Special
 
     Private _capsule As GH_Capsule
 
+    ''' <summary>
+    ''' Loaded once and shared by every instance, so the icon is not decoded on every paint.
+    ''' </summary>
+    Private Shared ReadOnly _warnIcon As Bitmap = My.Resources.Res_SignalIcons.Warning_24x24
+
     Public Sub New(ByVal owner As GH_PathMapper)
       MyBase.New(owner)
       ' The starting height of 40 is only provisional; Layout replaces it with the row-based
@@ -119,9 +124,7 @@ Namespace Grasshopper.Kernel.Special
 
             Dim rec As Rectangle = Rectangle.FromLTRB(mid_x - 12, mid_y - 12, mid_x + 12, mid_y + 12)
             rec = Rectangle.Intersect(rec, interior)
-            Dim warn_icon As Bitmap = My.Resources.Res_SignalIcons.Warning_24x24
-            GH_GraphicsUtil.RenderIcon(graphics, rec, warn_icon)
-            warn_icon.Dispose()
+            GH_GraphicsUtil.RenderIcon(graphics, rec, _warnIcon)
             graphics.ResetClip()
           ElseIf (canvas.Viewport.Zoom > 0.5F) Then
 
