@@ -193,9 +193,6 @@ Namespace Grasshopper.Kernel
     ''' instance.
     ''' </summary>
     Public Overloads Sub SetPersistentData(items As GH_Structure(Of T))
-      If m_dataPersistent.IsEmpty AndAlso items Is Nothing Then
-        Return
-      End If
       If items Is Nothing Then items = New GH_Structure(Of T)
       If m_dataPersistent.IsEmpty AndAlso items.IsEmpty Then
         Return
