@@ -185,13 +185,9 @@ Namespace Grasshopper.Kernel.Special
         End Select
       Next
 
-      If DisplayGraph Then
-        Dim paths As List(Of GH_Path) = tree_builder.AllPaths
-        ' With no paths the graph stays Nothing, and the layout is still expired.
-        If paths Is Nothing OrElse paths.Count = 0 Then
-          Attributes.ExpireLayout()
-          Exit Sub
-        End If
+      ' With the graph off or no paths the graph stays Nothing, and the layout is still expired.
+      Dim paths As List(Of GH_Path) = If(DisplayGraph, tree_builder.AllPaths, Nothing)
+      If paths IsNot Nothing AndAlso paths.Count > 0 Then
         m_graphic_tree = New GH_GraphicBranch
         m_graphic_tree.GrowTree(paths)
         m_graphic_args = New GH_GraphicTreeDisplayArgs
