@@ -47,17 +47,24 @@ Namespace Grasshopper.Kernel.Parameters
       Menu_AddGeographicalPicker(menu)
     End Sub
 
+    ''' <summary>
+    ''' True when the parameter holds exactly one stored value and that culture has this LCID.
+    ''' LCIDs are compared, not CultureInfo instances, so a stored culture that was built some
+    ''' other way still matches if the identifiers agree. FirstItem can return Nothing, and a
+    ''' GH_Culture can hold no value; either case is no match.
+    ''' </summary>
+    Private Function HoldsOnlyCulture(lcid As Integer) As Boolean
+      If PersistentDataCount <> 1 Then Return False
+      Dim first = PersistentData.FirstItem(False)
+      Return first IsNot Nothing AndAlso first.Value IsNot Nothing AndAlso first.Value.LCID = lcid
+    End Function
+
     Private Sub Menu_SetInvariantCulture(sender As Object, e As EventArgs)
 
       ' This is the same no-op check as in CultureClicked. If the only stored value already has
       ' the invariant LCID, no undo step is recorded and the solution is not expired. Any other
       ' count falls through and replaces everything.
-      If PersistentDataCount = 1 Then
-        Dim first = PersistentData.FirstItem(False)
-        If first IsNot Nothing AndAlso first.Value IsNot Nothing Then
-          If first.Value.LCID = CultureInfo.InvariantCulture.LCID Then Return
-        End If
-      End If
+      If HoldsOnlyCulture(CultureInfo.InvariantCulture.LCID) Then Return
 
       ' Recording happens before Clear so the undo step holds the values being replaced.
       RecordPersistentDataEvent("Set Invariant Culture")
@@ -76,12 +83,7 @@ Namespace Grasshopper.Kernel.Parameters
       ' built on each click, and only its LCID is compared.
       Dim default_culture As New CultureInfo(1033)
 
-      If PersistentDataCount = 1 Then
-        Dim first = PersistentData.FirstItem(False)
-        If first IsNot Nothing AndAlso first.Value IsNot Nothing Then
-          If first.Value.LCID = default_culture.LCID Then Return
-        End If
-      End If
+      If HoldsOnlyCulture(default_culture.LCID) Then Return
 
       RecordPersistentDataEvent("Set Default Culture")
       ' As with the invariant item, the whole list is replaced by one value.
@@ -1016,21 +1018,7 @@ Namespace Grasshopper.Kernel.Parameters
         ' Re-picking the current entry then records no undo step and does not expire the solution.
         ' With zero values, or two or more values, the check is skipped and the whole list is
         ' replaced by the single pick.
-        If PersistentDataCount = 1 Then
-          Dim first = PersistentData.FirstItem(False)
-
-          ' FirstItem can return Nothing, and a GH_Culture can hold no value. Either case falls
-          ' through to replacing the data.
-          If first IsNot Nothing Then
-            If first.Value IsNot Nothing Then
-              ' This compares LCIDs, not CultureInfo instances. A stored culture that was built
-              ' some other way still counts as a match if the identifiers agree.
-              If first.Value.LCID = language_number Then
-                Return
-              End If
-            End If
-          End If
-        End If
+        If HoldsOnlyCulture(language_number) Then Return
 
         ' The CultureInfo is built before RecordPersistentDataEvent and Clear. If the runtime
         ' rejects the number, the exception fires while the stored values and the undo stack are
