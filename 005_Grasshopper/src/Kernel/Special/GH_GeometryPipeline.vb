@@ -497,13 +497,17 @@ Namespace Grasshopper.Kernel.Special
       If doc Is Nothing Then Return False
 
       ' Check layers
-      Dim fp As String = doc.Layers(obj.Attributes.LayerIndex).FullPath
-      If Not SublayerFiltering Then
-        fp = doc.Layers(obj.Attributes.LayerIndex).Name
-      End If
-      If Not (fp Like LayerFilter) Then Return False
+      If Not LayerPassesFilter(doc.Layers(obj.Attributes.LayerIndex)) Then Return False
 
       Return True
+    End Function
+
+    ''' <summary>
+    ''' The layer filter is matched against the full layer path when sublayer filtering is on, and
+    ''' against the layer name alone otherwise.
+    ''' </summary>
+    Private Function LayerPassesFilter(ByVal layer As Layer) As Boolean
+      Return If(SublayerFiltering, layer.FullPath, layer.Name) Like LayerFilter
     End Function
 
     ''' <summary>
@@ -692,9 +696,9 @@ Namespace Grasshopper.Kernel.Special
       End If
 
       ' Only a rename that moves the layer name into or out of the pattern expires the solution.
-      ' As in IsRelevantObject, the test uses FullPath when sublayer filtering is on.
-      Dim filterOld As Boolean = If(SublayerFiltering, e.OldState.FullPath, e.OldState.Name) Like LayerFilter
-      Dim filterNew As Boolean = If(SublayerFiltering, e.NewState.FullPath, e.NewState.Name) Like LayerFilter
+      ' The test is the same layer filter test as in IsRelevantObject.
+      Dim filterOld As Boolean = LayerPassesFilter(e.OldState)
+      Dim filterNew As Boolean = LayerPassesFilter(e.NewState)
       If filterOld Xor filterNew Then ' Xor - only one of the conditions can be met.
         ExpireSolution(True)
         Return
