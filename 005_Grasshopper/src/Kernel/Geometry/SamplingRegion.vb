@@ -32,18 +32,17 @@ Namespace Grasshopper.Kernel.Geometry
     End Sub
 
     Private Function CurveToPath(curve As Rhino.Geometry.Curve, ByVal rec0 As RectangleF, ByVal rec1 As RectangleF) As PointF()
-      Dim interval As Rhino.Geometry.Interval = curve.Domain
-
       Dim points As New List(Of PointF)
       Dim lastPoint As Point3d = Point3d.Unset
 
       For s As Integer = 0 To curve.SpanCount - 1
         ' Spans of zero length are skipped.
-        If curve.SpanDomain(s).Length = 0 Then Continue For
+        Dim span As Rhino.Geometry.Interval = curve.SpanDomain(s)
+        If span.Length = 0 Then Continue For
 
         For t As Integer = 0 To 100
           ' t / 100 is floating division, giving 101 parameters from 0 to 1.
-          Dim param As Double = curve.SpanDomain(s).ParameterAt(t / 100)
+          Dim param As Double = span.ParameterAt(t / 100)
           Dim point As Point3d = curve.PointAt(param)
 
           ' Only consecutive repeats are dropped. Z is discarded when the point becomes a PointF.
