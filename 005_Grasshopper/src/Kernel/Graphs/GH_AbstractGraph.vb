@@ -39,10 +39,10 @@ Namespace Grasshopper.Kernel
       Dim Dup As GH_AbstractGraph = CreateDerivedDuplicate()
       If (Dup Is Nothing) Then Throw New Exception("Graph duplication failed")
 
-      ' Name and description are copied here, so CreateDerivedDuplicate does not have to carry
-      ' them over.
       Call Dup.ClearGrips()
       Call Dup.CreateGrips()
+      ' Name and description are copied here, so CreateDerivedDuplicate does not have to carry
+      ' them over.
       Dup.m_name = m_name
       Dup.m_desc = m_desc
 

@@ -551,8 +551,8 @@ Namespace Grasshopper.Kernel.Types
           If val IsNot Nothing Then
             Owner.m_value = val.m_value
             Owner.ReferenceID = val.m_ref_id
-            ' m_objref is not set by the pick, so this loads through the base implementation using
-            ' the copied id.
+            ' The id is assigned through the ReferenceID setter, so a stored ObjRef is kept for
+            ' LoadGeometry only while it still names the same object.
             Owner.LoadGeometry()
           End If
         Finally
