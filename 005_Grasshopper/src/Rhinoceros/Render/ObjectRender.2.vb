@@ -133,15 +133,18 @@ Namespace Grasshopper.Rhinoceros.Render
       Implements GH_IO.GH_ISerializable
 
       ''' <summary>
-      ''' Only m_MeshingParameters takes part in the hash and in Equals. Other render settings never
-      ''' make two values differ.
+      ''' Only m_MeshingParameters takes part in the hash. Equals also compares the material and
+      ''' shadow settings.
       ''' </summary>
       Public Overrides Function GetHashCode() As Integer
         Return ((Me.m_MeshingParameters.GetHashCode()) _
                 Xor (0))
       End Function
       Public Overloads Function Equals(ByVal other As Attributes) As Boolean
-        Return (m_MeshingParameters.Equals(other.m_MeshingParameters))
+        Return (m_MeshingParameters.Equals(other.m_MeshingParameters)) _
+          AndAlso Material.Equals(other.Material) _
+          AndAlso CastsShadows.Equals(other.CastsShadows) _
+          AndAlso ReceivesShadows.Equals(other.ReceivesShadows)
       End Function
 
 #Region " IGH_ISerializable "
