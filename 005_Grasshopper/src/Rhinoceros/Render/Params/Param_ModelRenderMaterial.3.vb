@@ -73,9 +73,9 @@ Namespace Grasshopper.Rhinoceros.Render.Params
         getter.SetCommandPrompt($"{Me.TypeName} Name")
         getter.AcceptNothing(True)
         Select Case getter.Get()
-          Case Rhino.Input.GetResult.Nothing
-            ' An empty answer gives the Default value only when the Default option is the one
-            ' reported. Anything else asks again without printing the "not present" message.
+          Case Rhino.Input.GetResult.Nothing, Rhino.Input.GetResult.Option
+            ' An option or empty answer gives the Default value only when the Default option is the
+            ' one reported. Anything else asks again without printing the "not present" message.
             If (getter.OptionIndex() <> defaultIndex) Then Continue Do
             value = ModelRenderMaterial.Default
             Return GH_GetterResult.success
@@ -301,7 +301,7 @@ Namespace Grasshopper.Rhinoceros.Render.Params
         Dim byParentIndex = getter.AddOption("ByParent")
         Dim defaultIndex = getter.AddOption("Default")
         Select Case getter.Get()
-          Case Rhino.Input.GetResult.Nothing
+          Case Rhino.Input.GetResult.Nothing, Rhino.Input.GetResult.Option
             Dim optionIndex = getter.OptionIndex()
             If (optionIndex = byLayerIndex) Then
               value = CType(ObjectRenderMaterial.Value.ByLayer, ObjectRenderMaterial)
