@@ -236,10 +236,12 @@ Namespace Grasshopper.Rhinoceros.Render.Params
               Case GetResult.Nothing
               Case GetResult.String
                 ' Accepts "true" or "false" in any letter case.
-                Dim success = Boolean.TryParse(gs.StringResult(), texture_slot_enabled)
+                Dim parsed_enabled As Boolean
+                Dim success = Boolean.TryParse(gs.StringResult(), parsed_enabled)
                 If Not success Then
                   RhinoApp.WriteLine($"Failed to convert '{gs.StringResult()}' to a boolean value.")
                 Else
+                  texture_slot_enabled = parsed_enabled
                   texture_slot_attributes.Enabled = texture_slot_enabled
                 End If
             End Select
