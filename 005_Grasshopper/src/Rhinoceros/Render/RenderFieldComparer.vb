@@ -80,7 +80,15 @@ Namespace Grasshopper.Rhinoceros.Render
       End Function
 
       Public Overrides Function GetHashCode(obj As Field) As Integer
-        Return If(obj Is Nothing, 0, obj.ValueAsObject.GetHashCode)
+        If obj Is Nothing Then Return 0
+        ' Fields compared within a tolerance hash by their type only, so values that are equal within
+        ' tolerance always share a hash code.
+        If TypeOf obj Is DoubleField OrElse TypeOf obj Is FloatField OrElse
+           TypeOf obj Is Point2dField OrElse TypeOf obj Is Point3dField OrElse TypeOf obj Is Point4dField OrElse
+           TypeOf obj Is Vector2dField OrElse TypeOf obj Is Vector3dField Then
+          Return obj.GetType.GetHashCode
+        End If
+        Return obj.ValueAsObject.GetHashCode
       End Function
 
     End Class
