@@ -110,7 +110,7 @@ Namespace Grasshopper.Rhinoceros
             Dim us = If(space = ActiveSpace.ModelSpace, document.ModelUnitSystem, document.PageUnitSystem)
             Dim customName As String = String.Empty, meterPerUnit As Double = 1.0
             If us = UnitSystem.CustomUnitSystem AndAlso document.GetCustomUnitSystem(space = ActiveSpace.ModelSpace, customName, meterPerUnit) Then
-              _Value = New ModelUnitSystem.Value(us, customName, 1 / meterPerUnit)
+              _Value = New ModelUnitSystem.Value(us, customName, meterPerUnit)
             Else
               _Value = New ModelUnitSystem.Value(us)
             End If
@@ -288,7 +288,8 @@ Namespace Grasshopper.Rhinoceros
 
     Friend Shared Function IsMetric(us As UnitSystem) As Boolean
       Select Case us
-        Case UnitSystem.Centimeters, _
+        Case UnitSystem.Angstroms, _
+            UnitSystem.Centimeters, _
             UnitSystem.Decimeters, _
             UnitSystem.Dekameters, _
             UnitSystem.Microns, _
@@ -513,7 +514,7 @@ Namespace Grasshopper.Rhinoceros
             Case UnitSystem.Meters : Return "m"
             Case UnitSystem.Microinches : Return "µin"
             Case UnitSystem.Microns : Return "µm"
-            Case UnitSystem.Miles : Return "M"
+            Case UnitSystem.Miles : Return "mi"
             Case UnitSystem.Millimeters : Return "mm"
             Case UnitSystem.Mils : Return "mil"
             Case UnitSystem.Nanometers : Return "nm"
@@ -711,7 +712,7 @@ Namespace Grasshopper.Rhinoceros
         End If
         meterPerUnit = Me.Factor * RhinoMath.UnitScale(BaseSystem, UnitSystem.Meters)
 
-        Return If(meterPerUnit <> 1.0, UnitSystem.CustomUnitSystem, BaseSystem)
+        Return If(Me.Factor <> 1.0, UnitSystem.CustomUnitSystem, BaseSystem)
       End Function
 
       Private Function Write(writer As GH_IWriter) As Boolean Implements GH_IO.GH_ISerializable.Write
