@@ -54,22 +54,27 @@ Public Class SortPts
         Dim basePlane As Plane
         If Not DA.GetData(1, basePlane) Then Return
 
-        ' The sphere is fixed at the world origin with radius 10, whatever the plane input holds.
-        ' For example, (20,0,0) maps to (10,0,0).
-        Dim centerSphere As New Sphere(Point3d.Origin, 10)
-        Dim sortedPts As New List(Of GH_Point)
-        For Each pt As GH_Point In Ppts
-            ' Null entries stay null so that each output index matches its input index.
-            If pt Is Nothing Then
-                sortedPts.Add(Nothing)
-            Else
-                Dim ptLocal As Point3d = centerSphere.ClosestPoint(pt.Value)
-                sortedPts.Add(New GH_Point(ptLocal))
-            End If
-        Next
+        ' Points are sorted by their X, then Y, then Z coordinates in the input plane.
+        Dim sortedPts As New List(Of GH_Point)(Ppts)
+        ' Null entries are kept and placed at the end of the list.
+        sortedPts.Sort(Function(a, b) ComparePts(a, b, basePlane))
 
         DA.SetDataList(0, sortedPts)
     End Sub
+
+    Private Shared Function ComparePts(a As GH_Point, b As GH_Point, pl As Plane) As Integer
+        If a Is Nothing Then Return If(b Is Nothing, 0, 1)
+        If b Is Nothing Then Return -1
+        Dim la As Point3d
+        Dim lb As Point3d
+        pl.RemapToPlaneSpace(a.Value, la)
+        pl.RemapToPlaneSpace(b.Value, lb)
+        Dim c As Integer = la.X.CompareTo(lb.X)
+        If c <> 0 Then Return c
+        c = la.Y.CompareTo(lb.Y)
+        If c <> 0 Then Return c
+        Return la.Z.CompareTo(lb.Z)
+    End Function
 
     ''' <summary>
     ''' Each component must have a unique Guid to identify it. 
