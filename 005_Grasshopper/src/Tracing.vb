@@ -69,7 +69,11 @@ Public NotInheritable Class Tracing
   Private Shared Sub AssertInternal(ByVal assert_id As Guid, ByVal message As String, ByVal exception As Exception)
     ' Ignored ids are checked before the stack is captured, so a muted assert costs almost
     ' nothing.
-    If Not m_assertIgnoreTable.ContainsKey(assert_id) Then
+    Dim ignored As Boolean
+    SyncLock m_assertIgnoreTable
+      ignored = m_assertIgnoreTable.ContainsKey(assert_id)
+    End SyncLock
+    If Not ignored Then
       'IMPORTANT:
       'In order to maintain correct line numbers we need this 
       'entire stackframe capture call to be inlined in the initial
@@ -193,9 +197,11 @@ Public NotInheritable Class Tracing
 
     ' Only a dialog with a non-empty id and the ignore box checked mutes future asserts.
     ' ContainsKey guards Add, which throws on a duplicate key.
-    If d.GUID <> Guid.Empty AndAlso d.chkIgnore.Checked AndAlso Not m_assertIgnoreTable.ContainsKey(d.GUID) Then
-      m_assertIgnoreTable.Add(d.GUID, True)
-    End If
+    SyncLock m_assertIgnoreTable
+      If d.GUID <> Guid.Empty AndAlso d.chkIgnore.Checked AndAlso Not m_assertIgnoreTable.ContainsKey(d.GUID) Then
+        m_assertIgnoreTable.Add(d.GUID, True)
+      End If
+    End SyncLock
   End Sub
 #End Region
 
