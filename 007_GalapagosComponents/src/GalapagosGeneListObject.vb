@@ -293,7 +293,7 @@ Public Class GalapagosGeneListObject
   End Sub
 
   Public Sub ShowEditor()
-    Dim editor = New GalapagosGeneListEditor()
+    Using editor = New GalapagosGeneListEditor()
     Grasshopper.GUI.GH_WindowsFormUtil.CenterFormOnCursor(editor, True)
 
     editor.CountScroller.Value = m_count
@@ -322,6 +322,7 @@ Public Class GalapagosGeneListObject
         Me.ExpireSolution(True)
 
     End Select
+    End Using
   End Sub
 
   ''' <summary>
