@@ -365,6 +365,7 @@ Public Class GalapagosObjectAttributes
         m_highlight = Guid.Empty
         ' The closing handler detaches itself from the menu it was attached to.
         RemoveHandler CType(sender, ToolStripDropDownMenu).Closing, AddressOf Menu_GeneMenuClosing
+        RemoveHandler Instances.ActiveCanvas.CanvasPostPaintObjects, AddressOf Menu_CanvasPaintSliderHighlight
         Instances.InvalidateCanvas()
     End Sub
 
@@ -494,6 +495,7 @@ Public Class GalapagosObjectAttributes
         If (Me.Selected) Then sourceBox.Inflate(5, 5)
         Dim sourcePath As GraphicsPath = SourceWirePath(grip, sourceBox)
         G.DrawPath(edge, sourcePath)
+        sourcePath.Dispose()
     End Sub
 
     Private Sub RenderTargetWire(ByVal G As Graphics, ByVal doc As GH_Document, ByVal id As Guid, ByVal grip As PointF, ByVal edge As Pen)
@@ -511,6 +513,7 @@ Public Class GalapagosObjectAttributes
             targetPath = LinkedTargetWirePath(grip, targetBox)
         End If
         G.DrawPath(edge, targetPath)
+        targetPath.Dispose()
     End Sub
 
 
