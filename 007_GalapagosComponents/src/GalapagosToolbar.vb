@@ -261,6 +261,12 @@ Public Class GalapagosToolbar
         ElseIf m_ButtonDisplay10.Contains(e.Location) Then
             RaiseEvent GA_Display10Clicked(Me, New EventArgs)
 
+        ElseIf m_ButtonMutate.Contains(e.Location) Then
+            RaiseEvent GA_MutateClicked(Me, New EventArgs)
+
+        ElseIf m_ButtonNextTrack.Contains(e.Location) Then
+            RaiseEvent SA_NextTrackClicked(Me, New EventArgs)
+
         End If
 
     End Sub
