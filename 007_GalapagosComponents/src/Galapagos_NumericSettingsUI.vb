@@ -298,7 +298,7 @@ Public Class Galapagos_NumericSettingsUI
             ' 600,000,000. For example, 24 h 30 min gives 882,000,000,000 ticks. The Long literals
             ' force Long arithmetic, so the Integer factors cannot overflow.
             m_settings.RuntimeLimit = New TimeSpan((Convert.ToInt32(RuntimeHours.Value) * 36000000000) +
-                                                            (Convert.ToInt32(RuntimeMinutes.Value) * 600000000))
+                                                            (Convert.ToInt32(RuntimeMinutes.Value) * 600000000L))
         End If
     End Sub
 
@@ -307,7 +307,7 @@ Public Class Galapagos_NumericSettingsUI
             ' This is the same formula as the hours handler. Both read both scrollers, so either
             ' change yields the full span.
             m_settings.RuntimeLimit = New TimeSpan((Convert.ToInt32(RuntimeHours.Value) * 36000000000) +
-                                                            (Convert.ToInt32(RuntimeMinutes.Value) * 600000000))
+                                                            (Convert.ToInt32(RuntimeMinutes.Value) * 600000000L))
         End If
     End Sub
 
