@@ -698,9 +698,9 @@ Public MustInherit Class Component_GenericScript
         Dim code As String = CreateSource(m_source)
         code = RemoveTemplateTags(code)
 
-        Dim writer As New StreamWriter(saveFile.FileName)
-        writer.Write(code)
-        writer.Close()
+        Using writer As New StreamWriter(saveFile.FileName)
+          writer.Write(code)
+        End Using
 
         RhinoApp.WriteLine(SourceCodeProductName + " code written to: " + saveFile.FileName)
       Catch ex As Exception
