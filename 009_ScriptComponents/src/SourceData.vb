@@ -156,7 +156,7 @@ Public Class ScriptSource
     Next
 
     'If everything fails, ask the user to fix it.
-    Dim fixform As New BrokenReferenceForm
+    Using fixform As New BrokenReferenceForm
     fixform.SetupReferenceBrowser(ref)
     If (fixform.ShowDialog() = Windows.Forms.DialogResult.OK) Then
       Dim choice As String = fixform.NewPathBox.Path
@@ -169,6 +169,7 @@ Public Class ScriptSource
     Else
       Return ref
     End If
+    End Using
   End Function
 
 #Region "[Folder Search]"
