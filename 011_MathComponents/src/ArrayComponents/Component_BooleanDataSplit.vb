@@ -47,13 +47,9 @@ Public Class Component_BooleanDataSplit_OBSOLETE
         If Not DA.GetDataList(0, G_input) Then Return
 
         If G_flag Then
-            For Each obj As Object In G_input
-                DA.SetData(1, obj)
-            Next
+            DA.SetDataList(1, G_input)
         Else
-            For Each obj As Object In G_input
-                DA.SetData(0, obj)
-            Next
+            DA.SetDataList(0, G_input)
         End If
 
     End Sub
