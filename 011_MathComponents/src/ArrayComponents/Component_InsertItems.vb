@@ -119,6 +119,9 @@ Public Class Component_InsertItems
                 If wrap Then
                     insertindex = GH_MathUtil.WrapInteger(insertindex, list.Count + 1)
                     indices(i) = insertindex
+                ElseIf insertindex < 0 Then
+                    AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Negative indices are not allowed")
+                    Exit Sub
                 Else
                     EnsureIndex(list, indices(i))
                 End If
