@@ -111,10 +111,11 @@ Namespace ArrayComponents
             ' The pattern {0,1,0} on streams {A;B;C} and {a;b;c} gives {A;b;C}.
             For i As Integer = 0 To weaves.Count - 1
                 Dim index As Integer = weaves(i)
-                ' An out-of-range index adds nothing, so the output gets shorter and later items
-                ' no longer line up with their pattern positions.
+                ' An out-of-range index yields a null, so later items still line up with
+                ' their pattern positions.
                 If index < 0 OrElse index >= streams.Count Then
                     AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Pattern index is out of range")
+                    output.Add(Nothing)
                 Else
                     Dim selection As List(Of IGH_Goo) = streams(index)
                     ' A short stream yields a null rather than being skipped, so positions stay
