@@ -52,6 +52,8 @@ Namespace DomainComponents
 
             Next
 
+            If low > high Then Return
+
             DA.SetData(0, New GH_Interval(New Interval(low, high)))
 
         End Sub
