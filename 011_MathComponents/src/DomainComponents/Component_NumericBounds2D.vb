@@ -58,6 +58,8 @@ Namespace DomainComponents
 
             Next
 
+            If low_x > high_x Then Return
+
             DA.SetData(0, New Grasshopper.Kernel.Types.UVInterval(New Interval(low_x, high_x), New Interval(low_y, high_y)))
 
         End Sub
