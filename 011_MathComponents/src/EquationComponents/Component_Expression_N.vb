@@ -285,6 +285,7 @@ Namespace EquationComponents
 
     Public Overrides Function Read(ByVal reader As GH_IO.Serialization.GH_IReader) As Boolean
       m_expression = Nothing
+      m_queue = Nothing
       If reader.ItemExists("Expression") Then
         m_expression = reader.GetString("Expression")
       End If
