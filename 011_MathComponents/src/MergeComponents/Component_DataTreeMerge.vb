@@ -394,7 +394,7 @@ Namespace MergeComponents
         Private Sub FixParameterFields(ByVal param As IGH_Param, ByVal index As Integer)
             param.NickName = String.Format("{0}", index)
             param.Name = String.Format("Stream {0}", index)
-            param.Description = String.Format("Input stream #{0}", index)
+            param.Description = String.Format("Input stream #{0}", index + 1)
             param.MutableNickName = False
             param.Optional = True
             param.Access = GH_ParamAccess.tree
