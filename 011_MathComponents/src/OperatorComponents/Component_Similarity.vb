@@ -57,8 +57,8 @@ Public Class Component_Similarity
         If (B.Value > uBound) Then SiR = False
 
         DA.SetData(0, New GH_Boolean(SiR))
-        ' dt keeps its sign: A = 200 and B = 199 give 1, and swapping them gives −1.
-        DA.SetData(1, New GH_Number(A.Value - B.Value))
+        ' dt is unsigned: A = 200 and B = 199 give 1, and swapping them also gives 1.
+        DA.SetData(1, New GH_Number(Math.Abs(A.Value - B.Value)))
     End Sub
 
     Public Overrides ReadOnly Property Exposure As Kernel.GH_Exposure
