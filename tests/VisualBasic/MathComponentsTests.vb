@@ -206,11 +206,11 @@ Public Class MathComponentsTests
 
   <Fact>
   Public Sub ObsoleteTruncateSortsTheNumbersBeforeDroppingTheEnds()
-    ' Five numbers, t = 0.4: one dropped at each end of the sorted list; each kept number is set in
-    ' turn into the one output item, so the last of them, 4, stays.
+    ' Five numbers, t = 0.4: one dropped at each end of the sorted list; the three kept numbers are
+    ' the truncated set.
     Dim truncate As IGH_Component = Solve("{A8DE2000-073D-412d-A0B2-3A4894BA71F8}", New Object() {New GH_Number(5.0), New GH_Number(1.0), New GH_Number(4.0), New GH_Number(2.0), New GH_Number(3.0)}, New GH_Number(0.4))
     Assert.Empty(truncate.RuntimeMessages(GH_RuntimeMessageLevel.Error))
-    Assert.Equal(New Object() {4.0}, Values(truncate, 0).ToArray())
+    Assert.Equal(New Object() {2.0, 3.0, 4.0}, Values(truncate, 0).ToArray())
   End Sub
 
   <Fact>

@@ -54,9 +54,11 @@ Public Class Component_Truncate_OBSOLETE
         ' Sort before indexing so the dropped ends are the smallest and largest values.
         Values.Sort()
 
+        Dim Result As New List(Of GH_Number)
         For i = NumTH To Values.Count - 1 - NumTH
-            DA.SetData(0, Values(i))
+            Result.Add(Values(i))
         Next
+        DA.SetDataList(0, Result)
     End Sub
 
     Public Overrides ReadOnly Property Exposure As Kernel.GH_Exposure
