@@ -42,6 +42,10 @@ Namespace OperatorComponents
 
     Protected Overrides Function IntInt(A As Integer, B As Integer) As Object
       ' VB Mod keeps the sign of the dividend: -7 Mod 3 = -1 and 7 Mod -3 = 1.
+      If B = 0 Then
+        AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Integer modulus by zero is not allowed.")
+        Return Nothing
+      End If
       Return A Mod B
     End Function
 
