@@ -858,8 +858,9 @@ Public Class Component_SetTripleMajority : Inherits GH_Component
 
         'Compute result
         Dim table As New IGH_QuickCastTable
-        ' table records every value met so far; sect1 records values already emitted, so no value
-        ' is output twice.
+        ' table records the values of A and tableB those of B that are not in A; sect1 records values
+        ' already emitted, so no value is output twice.
+        Dim tableB As New IGH_QuickCastTable
         Dim sect1 As New IGH_QuickCastTable
         Dim result As New List(Of IGH_QuickCast)
         ' A is only recorded; a value cannot be emitted before it is met a second time.
@@ -877,21 +878,19 @@ Public Class Component_SetTripleMajority : Inherits GH_Component
                     result.Add(list2(i))
                 End If
             Else
-                ' B values not yet seen are added, so a C item that matches only B is still found
-                ' in the next loop.
-                table.AddItem(list2(i))
+                ' B values not in A are added to tableB, so a C item that matches only B is still
+                ' found in the next loop.
+                tableB.AddItem(list2(i))
             End If
         Next
         For i As Integer = 0 To list3.Count - 1
             If list3(i) Is Nothing Then Continue For
-            ' C is checked against the values from both A and B that table now holds.
-            If table.IsDefined(list3(i)) Then
+            ' C is checked against the values from both A and B held in table and tableB.
+            If table.IsDefined(list3(i)) OrElse tableB.IsDefined(list3(i)) Then
                 If Not sect1.IsDefined(list3(i)) Then
                     sect1.AddItem(list3(i))
                     result.Add(list3(i))
                 End If
-            Else
-                table.AddItem(list3(i))
             End If
         Next
 
