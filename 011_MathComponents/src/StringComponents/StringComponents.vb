@@ -208,6 +208,7 @@ Namespace StringComponents
                 DA.SetData(0, str.Substring(start))
             Else
                 ' For example, "Hello" with i 1 and N 3 gives "ell".
+                count = System.Math.Min(count, str.Length - start)
                 DA.SetData(0, str.Substring(start, count))
             End If
         End Sub
@@ -300,6 +301,7 @@ Namespace StringComponents
             Dim seps As String = Nothing
             If DA.GetData(0, str) = False Then Exit Sub
             If DA.GetData(1, seps) = False Then Exit Sub
+            If str Is Nothing OrElse seps Is Nothing Then Exit Sub
             ' Each character in the separator string acts as its own separator. None keeps empty
             ' fragments, so "a,,b" split on "," gives "a", "", "b".
             Dim result() As String = str.Split(seps.ToCharArray(), StringSplitOptions.None)
