@@ -77,7 +77,7 @@ Public Class Component_RandomPoints1D
     ' A fixed seed replays the same sequence, so equal inputs give equal points.
     Dim randomizer As New Random(seed)
 
-    Dim params As List(Of Double) = New List(Of Double)(numSamples)
+    Dim params As List(Of Double) = New List(Of Double)(Math.Max(numSamples, 0))
     ' The parameters 0 and 1 are always the line ends, so every new value falls strictly inside
     ' them.
     params.Add(0.0)
