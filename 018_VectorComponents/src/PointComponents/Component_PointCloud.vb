@@ -60,7 +60,7 @@ Public Class Component_PointCloud
           colours.Add(colours(0))
         End While
       Else
-        AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "You must supply equal amounts of colours and points")
+        AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "You must supply equal amounts of colours and points") : Return
       End If
     End If
     ' Walking backwards keeps the unvisited indices stable during removal. Colours are removed in
