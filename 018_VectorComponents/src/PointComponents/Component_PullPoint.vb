@@ -70,6 +70,7 @@ Partial Public Class Component_PullPoint : Inherits GH_TaskCapableComponent(Of C
         Solved = True
         ' Partitioner.Create(0, n) hands out ranges with an exclusive upper bound. Each index is
         ' solved by exactly one task.
+        Try
         Parallel.ForEach(Partitioner.Create(0, Results.Count),
                          New ParallelOptions() With {.CancellationToken = CancelToken},
                          Sub(range As Tuple(Of Integer, Integer))
@@ -85,6 +86,9 @@ Partial Public Class Component_PullPoint : Inherits GH_TaskCapableComponent(Of C
                              Results(idx) = res
                            Next
                          End Sub)
+        Catch ex As OperationCanceledException
+          ' Entries not reached before the cancel stay unsolved and give null outputs.
+        End Try
       End If
 
       rc = Results(DA.Iteration)
