@@ -294,6 +294,7 @@ Namespace EquationComponents
       ' Cleared first so a file without an "Expression" item loads with no expression instead of
       ' keeping the current one.
       m_expression = Nothing
+      m_queue = Nothing
       If (reader.ItemExists("Expression")) Then
         m_expression = reader.GetString("Expression")
       End If
