@@ -77,10 +77,10 @@ Namespace OperatorComponents
         Protected Overrides Function ColCol(A As Color, B As Color) As Object
             ' Channel differences can be negative, for example 50 - 200 = -150. They are passed on
             ' unclamped.
-            Dim a1 As Integer = A.A - B.A
-            Dim r1 As Integer = A.R - B.R
-            Dim g1 As Integer = A.G - B.G
-            Dim b1 As Integer = A.B - B.B
+            Dim a1 As Integer = CInt(A.A) - CInt(B.A)
+            Dim r1 As Integer = CInt(A.R) - CInt(B.R)
+            Dim g1 As Integer = CInt(A.G) - CInt(B.G)
+            Dim b1 As Integer = CInt(A.B) - CInt(B.B)
             Dim c1 As Color = MathComponents.ColourComponents.ColourUtil.ColourFromARGB(a1, r1, g1, b1)
             Return c1
         End Function
