@@ -174,7 +174,7 @@ Public MustInherit Class Component_DotNET_GenericScript
         'Take the input data from the 'params' - the standard one, and the 
         'variable ones - and copy those values to the variable engine!
         '--------------------------------------------------------------------
-        Dim values As New List(Of Object)(Params.Input.Count - 1)
+        Dim values As New List(Of Object)(Params.Input.Count)
         ' values holds one entry per input, in input order. A list input gives a List(Of Object),
         ' an item input gives a single object, and missing data gives Nothing. For example, x as
         ' an item and y as a list of 3 values gives {x value, List of 3}.
@@ -395,10 +395,14 @@ Public MustInherit Class Component_DotNET_GenericScript
                 If Not File.Exists(assem_loc) Then
                     Me.AddRuntimeMessage(Grasshopper.Kernel.GH_RuntimeMessageLevel.Error, String.Format("Referenced assembly {0} does not exist", Path.GetFileName(assem_loc)))
                 Else
-                    Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(assem_loc)
-                    If asm Is Nothing Then
+                    Try
+                        Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(assem_loc)
+                        If asm Is Nothing Then
+                            Me.AddRuntimeMessage(Grasshopper.Kernel.GH_RuntimeMessageLevel.Error, String.Format("Referenced assembly {0} could not be loaded", Path.GetFileName(assem_loc)))
+                        End If
+                    Catch ex As Exception
                         Me.AddRuntimeMessage(Grasshopper.Kernel.GH_RuntimeMessageLevel.Error, String.Format("Referenced assembly {0} could not be loaded", Path.GetFileName(assem_loc)))
-                    End If
+                    End Try
                 End If
             Next
         End If
@@ -506,7 +510,7 @@ Public MustInherit Class Component_DotNET_GenericScript
                     Dim assem As System.Reflection.Assembly = System.Reflection.Assembly.LoadFile(assem_loc)
                     compiler_params.ReferencedAssemblies.Add(assem_loc)
                 Catch ex As Exception
-                    Dim assert_id As Guid = New Guid("")
+                    Dim assert_id As Guid = Guid.Empty
                     Grasshopper.ASSERT_Util.ASSERT(assert_id, "Referenced Assembly failed to load: " & assem_loc)
                 End Try
 
@@ -582,9 +586,9 @@ Public MustInherit Class Component_DotNET_GenericScript
 
             If dialog.ShowDialog() = DialogResult.OK Then
                 Try
-                    Dim writer As New System.IO.StreamWriter(dialog.FileName)
-                    writer.Write(source_code)
-                    writer.Close()
+                    Using writer As New System.IO.StreamWriter(dialog.FileName)
+                        writer.Write(source_code)
+                    End Using
                     RMA.Rhino.RhUtil.RhinoApp.Print(Me.SourceCodeProductName & " code written to: " & dialog.FileName & vbCrLf)
                 Catch ex As Exception
                     RMA.Rhino.RhUtil.RhinoApp.Print(Me.SourceCodeProductName & " code could not be written..." & vbCrLf)
