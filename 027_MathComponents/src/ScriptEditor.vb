@@ -118,7 +118,9 @@ Public Class ScriptEditor
     If (b_shrunk = True) Then
       ' Restores only if Deactivate stored bounds. Otherwise the form stays flagged as shrunk.
       If (Not Me.Tag Is Nothing) Then
+        Dim old_bm As Image = Me.BackgroundImage
         Me.BackgroundImage = Nothing
+        If (old_bm IsNot Nothing) Then old_bm.Dispose()
         Me.FormBorderStyle = FormBorderStyle.Sizable
         Dim r As Rectangle = CType(Me.Tag, Rectangle)
         Me.SetBounds(r.X, r.Y, r.Width, r.Height)
@@ -154,6 +156,8 @@ Public Class ScriptEditor
     g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
     g.DrawImage(tmp_bm, 0, 0, final_bm.Width, final_bm.Height)
     g.DrawRectangle(Pens.Black, 0, 0, final_bm.Width - 1, final_bm.Height - 1)
+    g.Dispose()
+    tmp_bm.Dispose()
 
     ' The 320x200 minimum must be lifted before SetBounds, or the thumbnail would be clamped back
     ' up to it.
