@@ -70,7 +70,7 @@ Public Class Component_SubString
         If count < 0 Then
             DA.SetData(0, str.Substring(start))
         Else
-            DA.SetData(0, str.Substring(start, count))
+            DA.SetData(0, str.Substring(start, Math.Min(count, str.Length - start)))
         End If
     End Sub
 
