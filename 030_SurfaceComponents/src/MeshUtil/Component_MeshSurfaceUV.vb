@@ -55,7 +55,7 @@ Namespace SurfaceComponents.MeshUtil
       _normals = New List(Of Vector3d)
       _incl = New List(Of Boolean)
       If gridEqualized Then
-        UVGridEqualized(surfaceIn, countU, countV, _points, _normals, _incl)
+        If Not UVGridEqualized(surfaceIn, countU, countV, _points, _normals, _incl) Then Return
       Else
         UVGrid(surfaceIn, countU, countV, _points, _normals, _incl)
       End If
