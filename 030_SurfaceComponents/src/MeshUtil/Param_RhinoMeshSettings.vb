@@ -53,6 +53,7 @@ Namespace SurfaceComponents.MeshUtil
       GH_WindowsFormUtil.CenterFormOnCursor(dialog, True)
 
       Dim prompt_rc As DialogResult = dialog.ShowDialog
+      dialog.Dispose()
       If prompt_rc = DialogResult.OK Then
         value = meshOptions
         Return GH_GetterResult.success
