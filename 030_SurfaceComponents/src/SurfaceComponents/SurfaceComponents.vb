@@ -564,7 +564,7 @@ Namespace SurfaceComponents.SurfaceComponents
             If (Not p1.IsValid) Then Exit Sub
 
             ' A BoundingBox built from the two corners is written to the Box output.
-            DA.SetData(0, New BoundingBox(p0, p1))
+            DA.SetData(0, New BoundingBox(New Point3d() {p0, p1}))
 
         End Sub
 
