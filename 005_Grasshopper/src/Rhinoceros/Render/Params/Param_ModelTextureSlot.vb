@@ -66,9 +66,14 @@ Namespace Grasshopper.Rhinoceros.Render.Params
 
       Dim sibling As RenderContent = content.NextSibling
       While sibling IsNot Nothing
-        For Each texture As RenderTexture In GetChildTextures(sibling)
-          Yield texture
-        Next
+        If TypeOf sibling Is RenderTexture Then
+          Yield DirectCast(sibling, RenderTexture)
+        End If
+        If sibling.FirstChild IsNot Nothing Then
+          For Each texture As RenderTexture In GetChildTextures(sibling.FirstChild)
+            Yield texture
+          Next
+        End If
         sibling = sibling.NextSibling
       End While
 
