@@ -93,21 +93,28 @@ namespace CurveComponents
                 if (!Solved)
                 {
                     Solved = true;
-                    Parallel.ForEach(
-                        Partitioner.Create(0, Results.Count),
-                        new ParallelOptions { CancellationToken = CancelToken },
-                        (Tuple<int, int> range, ParallelLoopState ls) =>
-                        {
-                            for (int k = range.Item1; k < range.Item2 && !CancelToken.IsCancellationRequested; k++)
+                    try
+                    {
+                        Parallel.ForEach(
+                            Partitioner.Create(0, Results.Count),
+                            new ParallelOptions { CancellationToken = CancelToken },
+                            (Tuple<int, int> range, ParallelLoopState ls) =>
                             {
-                                var r = Results[k];
-                                r.Solve();
-                                // SolveResults is a struct, so the solved copy must be written
-                                // back or the geodesic is lost.
-                                Results[k] = r;
+                                for (int k = range.Item1; k < range.Item2 && !CancelToken.IsCancellationRequested; k++)
+                                {
+                                    var r = Results[k];
+                                    r.Solve();
+                                    // SolveResults is a struct, so the solved copy must be written
+                                    // back or the geodesic is lost.
+                                    Results[k] = r;
+                                }
                             }
-                        }
-                    );
+                        );
+                    }
+                    catch (OperationCanceledException)
+                    {
+                        // Entries not reached before the cancel stay unsolved and give no geodesic.
+                    }
                 }
                 result = Results[DA.Iteration];
             }
