@@ -557,6 +557,7 @@ Namespace Grasshopper.Rhinoceros
 
     Friend Shared Function IsMetric(us As UnitSystem) As Boolean
       Select Case us
+        Case UnitSystem.Angstroms : Return True
         Case UnitSystem.Nanometers : Return True
         Case UnitSystem.Microns : Return True
         Case UnitSystem.Millimeters : Return True
@@ -609,8 +610,8 @@ Namespace Grasshopper.Rhinoceros
 
     ''' <summary>
     ''' Meters per unit is Factor times the base's scale to meters, so Millimeters with Factor 10
-    ''' gives 0.01. Any result other than exactly 1 is reported as CustomUnitSystem, so plain
-    ''' Millimeters returns CustomUnitSystem with 0.001.
+    ''' gives 0.01. Any Factor other than exactly 1 is reported as CustomUnitSystem, so plain
+    ''' Millimeters keeps its base system with 0.001.
     ''' </summary>
     Public Function ToUnitSystem(<Out> ByRef meterPerUnit As Double) As UnitSystem
       meterPerUnit = 1.0
@@ -618,7 +619,7 @@ Namespace Grasshopper.Rhinoceros
       meterPerUnit = Me.Factor * RhinoMath.UnitScale(Me.BaseSystem, UnitSystem.Meters)
 
       ' Guess whether model space is custom.
-      If meterPerUnit <> 1.0 Then Return UnitSystem.CustomUnitSystem
+      If Me.Factor <> 1.0 Then Return UnitSystem.CustomUnitSystem
 
       Return Me.BaseSystem
     End Function

@@ -132,7 +132,7 @@ Namespace Grasshopper.Rhinoceros
             Case Rhino.UnitSystem.Meters : Return "m"
             Case Rhino.UnitSystem.Microinches : Return "µin"
             Case Rhino.UnitSystem.Microns : Return "µm"
-            Case Rhino.UnitSystem.Miles : Return "M"
+            Case Rhino.UnitSystem.Miles : Return "mi"
             Case Rhino.UnitSystem.Millimeters : Return "mm"
             Case Rhino.UnitSystem.Mils : Return "mil"
             Case Rhino.UnitSystem.Nanometers : Return "nm"
@@ -541,7 +541,7 @@ Namespace Grasshopper.Rhinoceros
     ''' </summary>
     Friend Shared Function IsMetric(us As Rhino.UnitSystem) As Boolean
       Select Case us
-        Case Rhino.UnitSystem.Nanometers, Rhino.UnitSystem.Microns, Rhino.UnitSystem.Millimeters,
+        Case Rhino.UnitSystem.Angstroms, Rhino.UnitSystem.Nanometers, Rhino.UnitSystem.Microns, Rhino.UnitSystem.Millimeters,
              Rhino.UnitSystem.Centimeters, Rhino.UnitSystem.Decimeters, Rhino.UnitSystem.Meters,
              Rhino.UnitSystem.Dekameters, Rhino.UnitSystem.Hectometers, Rhino.UnitSystem.Kilometers,
              Rhino.UnitSystem.Megameters, Rhino.UnitSystem.Gigameters

@@ -569,10 +569,10 @@ Namespace Grasshopper.Rhinoceros
       Public Function ToUnitSystem(<Out> ByRef meterPerUnit As Double) As UnitSystem
         meterPerUnit = 1.0R
         If BaseSystem = UnitSystem.Unset Then Return UnitSystem.Unset
-        ' Any unit whose size is not exactly one meter is reported as CustomUnits; Millimeters
-        ' gives 0.001 and CustomUnits. Only a one-meter unit keeps its base system.
+        ' Any Factor other than exactly 1 is reported as CustomUnits; Millimeters gives 0.001 and
+        ' keeps its base system.
         meterPerUnit = Factor * RhinoMath.UnitScale(BaseSystem, UnitSystem.Meters)
-        Return If(meterPerUnit <> 1.0R, UnitSystem.CustomUnits, BaseSystem)
+        Return If(Factor <> 1.0R, UnitSystem.CustomUnits, BaseSystem)
       End Function
 
       ''' <summary>

@@ -299,7 +299,8 @@ Namespace Grasshopper.Rhinoceros
 
     Friend Shared Function IsMetric(us As UnitSystem) As Boolean
       Select Case us
-        Case UnitSystem.Nanometers,
+        Case UnitSystem.Angstroms,
+             UnitSystem.Nanometers,
              UnitSystem.Microns,
              UnitSystem.Millimeters,
              UnitSystem.Centimeters,
@@ -689,9 +690,9 @@ Namespace Grasshopper.Rhinoceros
         meterPerUnit = 1.0
         If BaseSystem = UnitSystem.Unset Then Return UnitSystem.Unset
         meterPerUnit = Me.Factor * RhinoMath.UnitScale(Me.BaseSystem, UnitSystem.Meters)
-        ' Only a unit exactly one meter long keeps its base system. For example, Millimeters at
-        ' factor 1 gives 0.001 and returns CustomUnitSystem.
-        Return If(meterPerUnit <> 1.0, UnitSystem.CustomUnitSystem, BaseSystem)
+        ' Only a Factor of exactly 1 keeps the base system. For example, Millimeters at factor 1
+        ' gives 0.001 and returns Millimeters.
+        Return If(Me.Factor <> 1.0, UnitSystem.CustomUnitSystem, BaseSystem)
       End Function
 
       Private Function GH_ISerializable_Write(writer As GH_IWriter) As Boolean Implements GH_IO.GH_ISerializable.Write
