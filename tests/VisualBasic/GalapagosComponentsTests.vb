@@ -200,11 +200,19 @@ Public Class GalapagosComponentsTests
         wndProc.Invoke(box, {Message.Create(box.Handle, msg, New IntPtr(1), New IntPtr(5 << 16 Or 5))})
       Next
       Assert.True(box.Checked)
+      ' Its minutes are typed in after a double click and taken by the OK mark.
+      Dim minutes As Control = editor.Controls.Find("RuntimeMinutes", True).Single()
+      wndProc.Invoke(minutes, {Message.Create(minutes.Handle, &H203, New IntPtr(1), New IntPtr(5 << 16 Or 5))})
+      minutes.Controls.Find("textboxInput", True).Single().Text = "30"
+      Dim mark As Control = minutes.Controls.Find("panelOK", True).Single()
+      wndProc.Invoke(mark, {Message.Create(mark.Handle, &H201, New IntPtr(1), New IntPtr(2 << 16 Or 2))})
       DirectCast(editor.Controls.Find("DialogOK", True).Single(), Button).PerformClick()
     Finally
       editor.Close()
     End Try
     Assert.True(m.Galapagos.Settings.UseRuntimeLimit)
+    ' The hours keep the 12 they show.
+    Assert.Equal(New TimeSpan(12, 30, 0), m.Galapagos.Settings.RuntimeLimit)
   End Sub
 
   <Fact>
