@@ -214,10 +214,45 @@ Public Class MathComponentsTests
   End Sub
 
   <Fact>
+  Public Sub ObsoleteSplitSendsTheWholeListToTheOutputItsFlagNames()
+    Dim split As IGH_Component = Solve("{FBCF0D42-C9A5-4ca5-8D5B-567FB54ABC43}", Strings("a", "b", "c"), New GH_Boolean(True))
+    Assert.Equal(New Object() {"a", "b", "c"}, Values(split, 1).ToArray())
+    Assert.Empty(Values(split, 0))
+  End Sub
+
+  <Fact>
+  Public Sub TripleMajorityKeepsOnlyValuesOfAtLeastTwoSets()
+    ' "b" stands twice in B alone, so it is in one set only; "c" is in B and C, "a" in A and C.
+    Dim majority As IGH_Component = Solve("{D4136A7B-7422-4660-9404-640474BD2725}", Strings("a"), Strings("b", "b", "c"), Strings("c", "a"))
+    Assert.Equal(New Object() {"c", "a"}, Values(majority, 0).ToArray())
+  End Sub
+
+  <Fact>
+  Public Sub ListAndTextComponentsReportOutOfRangeInputInsteadOfFailing()
+    ' A negative index among several, without Wrap, is a warning rather than a failed insert.
+    Dim insert As IGH_Component = Solve("{E2039B07-D3F3-40f8-AF88-D74FED238727}", Strings("a", "b"), Strings("x", "y"), New Object() {New GH_Integer(1), New GH_Integer(-1)}, New GH_Boolean(False))
+    Assert.Contains("Negative indices are not allowed", Messages(insert, GH_RuntimeMessageLevel.Warning))
+    Assert.Empty(insert.RuntimeMessages(GH_RuntimeMessageLevel.Error))
+    ' SubString with a count past the end gives the rest of the text.
+    Assert.Equal(New Object() {"ello"}, Values(Solve("{07E0811F-034A-4504-BCA0-2D03B2C46217}", New GH_String("Hello"), New GH_Integer(1), New GH_Integer(10)), 0).ToArray())
+    ' Format: a data input with nothing on it keeps its placeholder, so the next value fills {1}.
+    Dim format As IGH_Component = Solve("{C8203C3C-6BCD-4f8c-A906-BEFD92EBF0CB}", New GH_String("[{0}|{1}]"), Nothing, New GH_String("b"))
+    Assert.Equal(New Object() {"[|b]"}, Values(format, 0).ToArray())
+  End Sub
+
+  <Fact>
   Public Sub FindSimilarMemberMeasuresVectorsAgainstTheSet()
     Dim v As Func(Of Double, Double, Double, Object) = Function(x, y, z) New GH_Vector(New Rhino.Geometry.Vector3d(x, y, z))
     Dim similar As IGH_Component = Solve("{B4D4235F-14FF-4d4e-A29A-B358DCD2BAF4}", v(0, 0, 1), New Object() {v(5, 0, 0), v(0, 0, 2)})
     Assert.Equal(New Object() {1}, Values(similar, 1).ToArray())
+  End Sub
+
+  <Fact>
+  Public Sub SimilarityGivesTheAbsoluteDifference()
+    ' 199 and 200 are within 1% of each other, and their difference is 1 whichever comes first.
+    Dim similarity As IGH_Component = Solve("{40177D8A-A35C-4622-BCA7-D150031FE427}", New GH_Number(199.0), New GH_Number(200.0))
+    Assert.Equal(New Object() {True}, Values(similarity, 0).ToArray())
+    Assert.Equal(New Object() {1.0}, Values(similarity, 1).ToArray())
   End Sub
 
 End Class
