@@ -192,6 +192,28 @@ Public Class RhinocerosModelTests
   End Sub
 
   <Fact>
+  Public Sub SetTexturesListsEachTextureOfAMaterialOnce()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim material As Rhino.Render.RenderContent = Rhino.Render.RenderContentType.NewContentFromTypeId(Rhino.Render.ContentUuids.BasicMaterialType)
+    For Each slot As String In {"bitmap-texture", "bump-texture", "transparency-texture"}
+      Dim texture As Rhino.Render.RenderContent = Rhino.Render.RenderContentType.NewContentFromTypeId(Rhino.Render.ContentUuids.SimpleBitmapTextureType)
+      texture.Name = slot
+      material.SetChild(texture, slot)
+    Next
+    host.RenderMaterials.Add(DirectCast(material, Rhino.Render.RenderMaterial))
+    Dim param As New Grasshopper.Rhinoceros.Render.Params.Param_ModelRenderTexture()
+    Dim document As New GH_Document()
+    document.AddObject(param, False)
+    Using menu As New System.Windows.Forms.ContextMenuStrip()
+      param.AppendMenuItems(menu)
+      Dim item = menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().Single(Function(i) i.Text = "Set Textures")
+      Dim picker = item.DropDownItems.OfType(Of System.Windows.Forms.ToolStripControlHost)().Select(Function(h) h.Control).OfType(Of System.Windows.Forms.ListBox)().Single()
+      ' Unset, then the three textures.
+      Assert.Equal(4, picker.Items.Count)
+    End Using
+  End Sub
+
+  <Fact>
   Public Sub AmbientLightCastsToASkylight()
     Dim ambient As New Light() With {.LightStyle = LightStyle.Ambient, .IsEnabled = False}
     Dim skylight = Grasshopper.Rhinoceros.Render.ModelRenderSkylight.Cast(New Grasshopper.Kernel.Types.GH_Light(ambient))
