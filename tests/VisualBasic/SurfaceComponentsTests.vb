@@ -55,6 +55,10 @@ Public Class SurfaceComponentsTests
     Dim box As Box = CType(Values(Solve("{2A43EF96-8F87-4892-8B94-237A47E8D3CF}", Pt(2, 3, 4), Pt(0, 0, 0)), 0).Single(), Box)
     Assert.Equal(24.0, box.Volume, 9)
     Assert.Equal(0.0, box.X.Min, 9) : Assert.Equal(3.0, box.Y.Max, 9)
+    ' So does the obsolete Box 2Pt that older documents hold, its sides running from the lower corner.
+    Dim obsolete As Box = CType(Values(Solve("{9AEF6EB4-98C3-4b0e-B875-1A7CB1BB1038}", Pt(2, 3, 4), Pt(0, 0, 0)), 0).Single(), Box)
+    Assert.Equal(24.0, obsolete.Volume, 9)
+    Assert.Equal(0.0, obsolete.X.T0, 9) : Assert.Equal(3.0, obsolete.Y.T1, 9)
     ' Plane Srf of 5 x 2 gives an area of 10; a zero size warns and gives nothing.
     Dim plane As New GH_Plane(Rhino.Geometry.Plane.WorldXY)
     Dim srf As IGH_Component = Solve("{439A55A5-2F9E-4f66-9DE2-32F24FEC2EF5}", plane, New GH_Interval(New Interval(0, 5)), New GH_Interval(New Interval(0, 2)))
