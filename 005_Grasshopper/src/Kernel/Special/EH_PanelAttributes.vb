@@ -351,7 +351,6 @@ Namespace Grasshopper.Kernel.Special
 			_rend.m_item_brush = New SolidBrush(_fore_col)
 			_rend.m_item_back_brush = New SolidBrush(Color.FromArgb(15, _alt_col))
 			_rend.m_path_brush = New SolidBrush(_alt_col)
-			_rend.m_path_back_brush = New SolidBrush(_fore_col)
 			_rend.m_index_font = EH_FontServer.CreateFont("Courier New", m_Owner.Font.Size, FontStyle.Regular)
 			_rend.m_item_font = m_Owner.Font
 			_rend.m_path_font = m_Owner.Font
@@ -361,7 +360,6 @@ Namespace Grasshopper.Kernel.Special
 			_rend.m_path_format = _rend.m_index_format
 			_rend.m_item_format = New StringFormat(StringFormatFlags.FitBlackBox)
 			_rend.m_item_format.Trimming = StringTrimming.EllipsisCharacter
-			_rend.m_path_back_brush.Dispose()
 			_rend.m_path_back_brush = New SolidBrush(Color.FromArgb(50, _alt_col))
 			_rend.m_draw_indices = reg_numbers.Width > 0
 
