@@ -172,8 +172,6 @@ Namespace Grasshopper.Kernel.Special
                 _sw.WriteLine(_data.Value)
               Next
             Next
-            _sw.Close()
-            _sw.Dispose()
           End Using
         End Using
         Return True
