@@ -479,21 +479,16 @@ Namespace Grasshopper.Kernel.Special
         Return
       End If
 
-      ' Compares the layer name before and after the change, the full path when full-path
-      ' filtering is on. Only a layer that enters or leaves the filter triggers a recompute,
-      ' except that in full-path mode any path change does, since sublayer paths change with it.
-      Dim oldName As String = e.OldState.Name
-      Dim newName As String = e.NewState.Name
+      ' In full-path mode any path change triggers a recompute, since sublayer paths change with it.
       If Me.SublayerFiltering Then
-        oldName = e.OldState.FullPath
-        newName = e.NewState.FullPath
-        If oldName <> newName Then
-          Me.ExpireSolution(True)
-          Return
-        End If
+        If e.OldState.FullPath <> e.NewState.FullPath Then Me.ExpireSolution(True)
+        Return
       End If
-      Dim oldMatch As Boolean = oldName Like Me.LayerFilter
-      Dim newMatch As Boolean = newName Like Me.LayerFilter
+
+      ' Compares the short layer name before and after the change. Only a layer that enters or
+      ' leaves the filter triggers a recompute.
+      Dim oldMatch As Boolean = e.OldState.Name Like Me.LayerFilter
+      Dim newMatch As Boolean = e.NewState.Name Like Me.LayerFilter
 
       If (oldMatch Xor newMatch) Then
         '! Changes to this layer will affect this pipeline.
