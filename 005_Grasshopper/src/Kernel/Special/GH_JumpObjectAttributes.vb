@@ -267,16 +267,11 @@ Skip:
     End Function
 
     Private Function ArrowPath(ByVal target As GH_JumpObject) As GraphicsPath
+      If (target IsNot Nothing) Then Return ArrowPath(Pivot, target.Attributes.Pivot)
+
       Dim path As New GraphicsPath
-
-      If (target Is Nothing) Then
-        Dim box As New RectangleF(Pivot.X - Radius, Pivot.Y - Radius, Radius * 2, Radius * 2)
-        path.AddEllipse(box)
-      Else
-        path.Dispose()
-        path = ArrowPath(Pivot, target.Attributes.Pivot)
-      End If
-
+      Dim box As New RectangleF(Pivot.X - Radius, Pivot.Y - Radius, Radius * 2, Radius * 2)
+      path.AddEllipse(box)
       Return path
     End Function
     Private Function ArrowPath(ByVal center As PointF, ByVal target As PointF) As GraphicsPath
