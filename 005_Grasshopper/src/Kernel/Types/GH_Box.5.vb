@@ -141,6 +141,9 @@ Namespace Grasshopper.Kernel.Types
       ' Referenced boxes drop their value so it is reloaded. The cached preview mesh is disposed
       ' and rebuilt on the next draw.
       If Me.IsReferencedGeometry Then m_value = Box.Unset
+      DropMesh()
+    End Sub
+    Private Sub DropMesh()
       If Me.m_mesh IsNot Nothing Then
         Me.m_mesh.Dispose()
         Me.m_mesh = Nothing
@@ -585,7 +588,7 @@ Namespace Grasshopper.Kernel.Types
         Dim pln As Plane = Owner.m_value.Plane
         pln.Origin = point
         Owner.m_value.Plane = pln
-        ClearMesh()
+        Owner.DropMesh()
       End Sub
 
       <RefreshProperties( _
@@ -607,7 +610,7 @@ Namespace Grasshopper.Kernel.Types
         Dim pln As Plane = Owner.m_value.Plane
         pln = Grasshopper.Kernel.Utility.GH_PlaneModifier.Set_X(pln, vector)
         Owner.m_value.Plane = pln
-        ClearMesh()
+        Owner.DropMesh()
       End Sub
 
       <RefreshProperties( _
@@ -627,7 +630,7 @@ Namespace Grasshopper.Kernel.Types
         Dim pln As Plane = Owner.m_value.Plane
         pln = Grasshopper.Kernel.Utility.GH_PlaneModifier.Set_Y(pln, vector)
         Owner.m_value.Plane = pln
-        ClearMesh()
+        Owner.DropMesh()
       End Sub
 
       <RefreshProperties( _
@@ -647,7 +650,7 @@ Namespace Grasshopper.Kernel.Types
         Dim pln As Plane = Owner.m_value.Plane
         pln = Grasshopper.Kernel.Utility.GH_PlaneModifier.Set_Z(pln, vector)
         Owner.m_value.Plane = pln
-        ClearMesh()
+        Owner.DropMesh()
       End Sub
 
       <RefreshProperties( _
@@ -669,7 +672,7 @@ Namespace Grasshopper.Kernel.Types
       Private Sub W_Changed(ByVal sender As Grasshopper.Kernel.Utility.GH_Interval_Wrapper, ByVal int As Interval)
         ' The new interval goes straight into the field without passing through the Value setter.
         Me.Owner.m_value.X = int
-        ClearMesh()
+        Owner.DropMesh()
       End Sub
 
       <RefreshProperties( _
@@ -689,7 +692,7 @@ Namespace Grasshopper.Kernel.Types
       End Property
       Private Sub D_Changed(ByVal sender As Grasshopper.Kernel.Utility.GH_Interval_Wrapper, ByVal int As Interval)
         Me.Owner.m_value.Y = int
-        ClearMesh()
+        Owner.DropMesh()
       End Sub
 
       <RefreshProperties( _
@@ -709,14 +712,7 @@ Namespace Grasshopper.Kernel.Types
       End Property
       Private Sub H_Changed(ByVal sender As Grasshopper.Kernel.Utility.GH_Interval_Wrapper, ByVal int As Interval)
         Me.Owner.m_value.Z = int
-        ClearMesh()
-      End Sub
-      Private Sub ClearMesh()
-        ' Only the preview mesh is dropped; the edited box value is kept.
-        If Owner.m_mesh IsNot Nothing Then
-          Owner.m_mesh.Dispose()
-          Owner.m_mesh = Nothing
-        End If
+        Owner.DropMesh()
       End Sub
     End Class
 

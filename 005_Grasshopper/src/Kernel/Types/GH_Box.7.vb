@@ -137,6 +137,9 @@ Namespace Grasshopper.Kernel.Types
       If IsReferencedGeometry Then
         m_value = Box.Unset
       End If
+      DropMesh()
+    End Sub
+    Private Sub DropMesh()
       If m_mesh IsNot Nothing Then
         m_mesh.Dispose()
         m_mesh = Nothing
@@ -443,13 +446,6 @@ Namespace Grasshopper.Kernel.Types
         MyBase.New(Value)
       End Sub
 
-      Private Sub DropMesh()
-        If m_owner.m_mesh IsNot Nothing Then
-          m_owner.m_mesh.Dispose()
-          m_owner.m_mesh = Nothing
-        End If
-      End Sub
-
       <RefreshProperties(RefreshProperties.All), Category("Reference"), DisplayName("Object ID"), Description("Object ID of referenced geometry")> _
       Public Property ObjectID() As String
         Get
@@ -509,7 +505,7 @@ Namespace Grasshopper.Kernel.Types
         Dim p = m_owner.m_value.Plane
         p.Origin = point
         m_owner.m_value.Plane = p
-        DropMesh()
+        m_owner.DropMesh()
       End Sub
 
       <Category("Geometry"), Description("Box base-plane X-axis"), RefreshProperties(RefreshProperties.All)> _
@@ -526,7 +522,7 @@ Namespace Grasshopper.Kernel.Types
         Dim p = m_owner.m_value.Plane
         p = GH_PlaneModifier.Set_X(p, vector)
         m_owner.m_value.Plane = p
-        DropMesh()
+        m_owner.DropMesh()
       End Sub
 
       <Category("Geometry"), Description("Box base-plane Y-axis"), RefreshProperties(RefreshProperties.All)> _
@@ -544,7 +540,7 @@ Namespace Grasshopper.Kernel.Types
         Dim p = m_owner.m_value.Plane
         p = GH_PlaneModifier.Set_Y(p, vector)
         m_owner.m_value.Plane = p
-        DropMesh()
+        m_owner.DropMesh()
       End Sub
 
       <Category("Geometry"), Description("Box base-plane Z-axis"), RefreshProperties(RefreshProperties.All)> _
@@ -562,7 +558,7 @@ Namespace Grasshopper.Kernel.Types
         Dim p = m_owner.m_value.Plane
         p = GH_PlaneModifier.Set_Z(p, vector)
         m_owner.m_value.Plane = p
-        DropMesh()
+        m_owner.DropMesh()
       End Sub
 
       <Category("Dimensions"), DisplayName("X Size"), Description("Width of the box (dimension in base plane x-direction)"), RefreshProperties(RefreshProperties.All)> _
@@ -580,7 +576,7 @@ Namespace Grasshopper.Kernel.Types
         ' The interval is stored as given, so the base plane stays where it is and the box can sit
         ' off-centre from the origin.
         m_owner.m_value.X = int
-        DropMesh()
+        m_owner.DropMesh()
       End Sub
       <Category("Dimensions"), DisplayName("Y Size"), Description("Depth of the box (dimension in base plane y-direction)"), RefreshProperties(RefreshProperties.All)> _
       Public ReadOnly Property YSize() As GH_Interval_Wrapper
@@ -595,7 +591,7 @@ Namespace Grasshopper.Kernel.Types
 
       Private Sub D_Changed(ByVal sender As GH_Interval_Wrapper, ByVal int As Interval)
         m_owner.m_value.Y = int
-        DropMesh()
+        m_owner.DropMesh()
       End Sub
 
       <Category("Dimensions"), DisplayName("Z Size"), Description("Height of the box (dimension in base plane z-direction)"), RefreshProperties(RefreshProperties.All)> _
@@ -611,7 +607,7 @@ Namespace Grasshopper.Kernel.Types
 
       Private Sub H_Changed(ByVal sender As GH_Interval_Wrapper, ByVal int As Interval)
         m_owner.m_value.Z = int
-        DropMesh()
+        m_owner.DropMesh()
       End Sub
     End Class
 
