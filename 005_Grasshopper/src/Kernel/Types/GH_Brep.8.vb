@@ -115,17 +115,10 @@ Namespace Grasshopper.Kernel.Types
                 Return MyBase.Value
             End Get
             Set(ByVal value As Brep)
-                MyBase.Value = value
                 ' The cached mesh and wires belong to the previous Brep. They are disposed and reset
                 ' so the next draw rebuilds them from the new value.
-                If (m_mesh IsNot Nothing) Then m_mesh.Dispose()
-                m_mesh = Nothing
-                If (m_wires IsNot Nothing) Then
-                    For Each crv As Rhino.Geometry.Curve In m_wires
-                        crv.Dispose()
-                    Next
-                End If
-                m_wires = Nothing
+                ClearCaches()
+                MyBase.Value = value
             End Set
         End Property
 

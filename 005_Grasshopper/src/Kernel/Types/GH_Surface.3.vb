@@ -75,16 +75,9 @@ Namespace Grasshopper.Kernel.Types
         If value IsNot Nothing AndAlso value.Faces.Count > 1 Then
           Throw New InvalidOperationException("GH_Surface cannot handle Breps with more than 1 face")
         End If
+        ' The caches belong to the previous Brep.
+        Me.ClearCaches()
         Me.m_value = value
-        Me.m_UV_LUT.Clear()
-        If Me.m_mesh IsNot Nothing Then Me.m_mesh.Dispose()
-        Me.m_mesh = Nothing
-        If Me.m_wires IsNot Nothing Then
-          For Each wire As Curve In Me.m_wires
-            wire.Dispose()
-          Next
-        End If
-        Me.m_wires = Nothing
       End Set
     End Property
 #End Region
