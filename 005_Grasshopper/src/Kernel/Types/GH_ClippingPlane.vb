@@ -433,11 +433,11 @@ Namespace Grasshopper.Kernel.Types
     End Function
 
     Private Function IGH_PushAwareContentGeometry_PushGeometry(context As Rhinoceros.PushContentContext, ByRef geometry As GeometryBase) As Boolean Implements Rhinoceros.IGH_PushAwareContentGeometry.PushGeometry
+      If m_value Is Nothing Then Return False
       context.Attributes.ClippingPlaneLabelStyle = m_labelStyle
 
       ' Unlike baking, the style id is set on a copy, so the wrapped surface is not changed by
       ' pushing.
-      If m_value Is Nothing Then Return False
       geometry = m_value.Duplicate()
       Dim clippingPlane = DirectCast(geometry, ClippingPlaneSurface)
       clippingPlane.DimensionStyleId = Rhinoceros.Annotations.ModelAnnotationStyle.PushReference(context, m_annotationStyle).Id
