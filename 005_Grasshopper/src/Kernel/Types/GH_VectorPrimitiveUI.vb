@@ -52,7 +52,7 @@ Namespace Grasshopper.Kernel.Types
       ''' Shows the length of the current Source.
       ''' </summary>
       Public Overrides Function ToString() As String
-        Return Source.Length.ToString(GH_ComponentParamServer.InvariantCulture)
+        Return Length
       End Function
 
 
