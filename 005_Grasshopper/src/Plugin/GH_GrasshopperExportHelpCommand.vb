@@ -76,6 +76,9 @@ Public Class GH_GrasshopperExportHelpCommand
                     m_icon_path = StripInvalidPathChars(m_icon_path)
                     If System.IO.File.Exists(m_icon_path) Then System.IO.File.Delete(m_icon_path)
                     obj.Icon_24x24.Save(m_icon_path)
+                    ' The icon path is made relative for html links.
+                    m_icon_path = String.Format("{0}.{1}.{2}.png", m_category, m_subcategory, m_uuid)
+                    m_icon_path = StripInvalidPathChars(m_icon_path)
 
                 End If
 
@@ -83,10 +86,6 @@ Public Class GH_GrasshopperExportHelpCommand
                 ' written above.
                 m_html_path = String.Format("{0}.{1}.{2}.htm", m_category, m_subcategory, m_uuid)
                 m_html_path = StripInvalidPathChars(m_html_path)
-                If obj.Icon_24x24 IsNot Nothing Then
-                    m_icon_path = String.Format("{0}.{1}.{2}.png", m_category, m_subcategory, m_uuid)
-                    m_icon_path = StripInvalidPathChars(m_icon_path)
-                End If
                 Return True
 
             Catch ex As Exception
