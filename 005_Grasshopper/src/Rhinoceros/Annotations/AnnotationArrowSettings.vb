@@ -193,8 +193,7 @@ Namespace Grasshopper.Rhinoceros.Annotations
       End Function
 
       Protected Overloads Function Equals(other As Object, comparer As IEqualityComparer) As Boolean
-        Dim otherAttributes = TryCast(other, Attributes)
-        Return otherAttributes IsNot Nothing AndAlso Equivalents(otherAttributes, EquivalenceComparisons.AsEquivalenceComparer(comparer))
+        Return Equivalents(TryCast(other, Attributes), EquivalenceComparisons.AsEquivalenceComparer(comparer))
       End Function
 
       Private Function IStructuralEquatable_Equals(other As Object, comparer As IEqualityComparer) As Boolean Implements IStructuralEquatable.Equals
@@ -204,8 +203,9 @@ Namespace Grasshopper.Rhinoceros.Annotations
       Friend Function Equivalents(ByVal other As Attributes,
                                    ByVal comparer As Equivalence.IEquivalenceComparer) As Boolean
 
-        ' All ten fields must match, and the first mismatch returns False. The members of other
-        ' are read directly, so other must not be Nothing.
+        ' A missing other is never equivalent, even when every field here is unset.
+        If other Is Nothing Then Return False
+        ' All ten fields must match, and the first mismatch returns False.
         If Not comparer.Equivalents(Me.ArrowSize, other.ArrowSize) Then Return False
         If Not comparer.Equivalents(Me.LeaderArrowSize, other.LeaderArrowSize) Then Return False
         If Not comparer.Equivalents(Me.DimensionInline, other.DimensionInline) Then Return False

@@ -224,7 +224,7 @@ Namespace Grasshopper.Rhinoceros.Annotations
             Protected Overloads Function Equals(other As Object, comparer As IEqualityComparer) As Boolean
                 ' Any comparer is turned into an equivalence comparer so that both Equals
                 ' overloads share one field-by-field comparison.
-                Return TypeOf other Is Attributes AndAlso Equivalents(DirectCast(other, Attributes), EquivalenceComparisons.AsEquivalenceComparer(comparer))
+                Return Equivalents(TryCast(other, Attributes), EquivalenceComparisons.AsEquivalenceComparer(comparer))
             End Function
 
             Private Function StructuralEquals(other As Object, comparer As IEqualityComparer) As Boolean Implements IStructuralEquatable.Equals
@@ -233,6 +233,8 @@ Namespace Grasshopper.Rhinoceros.Annotations
 
             Friend Overloads Function Equivalents(other As Attributes, comparer As Kernel.Equivalence.IEquivalenceComparer) As Boolean
 
+                ' A missing other is never equivalent, even when every field here is unset.
+                If other Is Nothing Then Return False
                 ' All seven fields must match, including whether each one is set.
                 Return comparer.Equivalents(CurveType, other.CurveType) AndAlso
                 comparer.Equivalents(HasLanding, other.HasLanding) AndAlso
