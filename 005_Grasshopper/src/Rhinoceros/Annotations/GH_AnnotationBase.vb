@@ -270,10 +270,11 @@ Namespace Grasshopper.Rhinoceros.Annotations
         m_value.MakeDeformable()
       End If
       m_value.Transform(xform)
-      ClearCaches()
       ' The value is changed in place and the same instance is returned. The reference is cleared
-      ' because the geometry no longer matches the document object.
+      ' because the geometry no longer matches the document object, and before the caches, so that
+      ' the cleared caches keep the changed value.
       ReferenceID = Guid.Empty
+      ClearCaches()
       Return Me
     End Function
     Public Overrides Function Morph(xmorph As SpaceMorph) As IGH_GeometricGoo
@@ -281,8 +282,8 @@ Namespace Grasshopper.Rhinoceros.Annotations
       ' Morphs always make the annotation deformable first.
       m_value.MakeDeformable()
       xmorph.Morph(m_value)
-      ClearCaches()
       ReferenceID = Guid.Empty
+      ClearCaches()
       Return Me
     End Function
 #End Region
