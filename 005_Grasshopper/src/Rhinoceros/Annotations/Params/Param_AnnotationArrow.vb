@@ -166,12 +166,13 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
 
     Private Sub SourceWireConnected(source As IGH_Param) Implements IGH_AutocompleteAwareParam.SourceWireConnected
       If TypeOf source Is GH_ValueList Then
-        DirectCast(source, GH_ValueList).ListItems.Clear()
         PopulateValueList(DirectCast(source, GH_ValueList))
       End If
     End Sub
 
     Private Sub PopulateValueList(list As GH_ValueList)
+      list.ListItems.Clear()
+
       ' Preselection happens only when exactly one volatile value exists; with zero or several
       ' values, selected stays Nothing.
       Dim selected = If(VolatileDataCount = 1, VolatileData.AllData(True).OfType(Of AnnotationArrow)().FirstOrDefault(), Nothing)
