@@ -52,7 +52,6 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
       Dim picked = Getters.GH_DimensionGetter.GetDimension()
       If picked Is Nothing Then Return GH_GetterResult.cancel
       value = New GH_RadialDimension(DirectCast(picked.Value, RadialDimension))
-      If value Is Nothing Then Return GH_GetterResult.cancel
       Return GH_GetterResult.success
     End Function
 
