@@ -437,22 +437,8 @@ Namespace Grasshopper.Rhinoceros.Display
     End Sub
 
     Public Sub New(other As GH_DisplayColorGradient)
-      MyBase.New(CopyGradient(other.Value))
+      MyBase.New(other.Value?.Duplicate())
     End Sub
-
-    Private Shared Function CopyGradient(source As ColorGradient) As ColorGradient
-      If source Is Nothing Then
-        Return Nothing
-      End If
-      Dim copy As New ColorGradient With {
-        .GradientType = source.GradientType,
-        .Repeat = source.Repeat,
-        .StartPoint = source.StartPoint,
-        .EndPoint = source.EndPoint
-      }
-      copy.SetColorStops(source.GetColorStops())
-      Return copy
-    End Function
 #End Region
 
 #Region " CASTING RULES "
