@@ -218,7 +218,7 @@ Namespace Grasshopper.Rhinoceros.Display.Params
         ' or several items it shows By Layer.
         If (Me.PersistentData.Count() = 1) Then
           Me.comboBoxSource = Me.PersistentData.DataItem(New GH_Path(0), 0).Source
-          Select Case Me.PersistentData.DataItem(New GH_Path(0), 0).Source
+          Select Case Me.comboBoxSource
             Case ObjectColorSource.ColorFromLayer
               c.SelectedIndex = 0
             Case ObjectColorSource.ColorFromParent
