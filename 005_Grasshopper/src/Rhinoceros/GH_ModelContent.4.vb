@@ -186,7 +186,6 @@ Namespace Grasshopper.Rhinoceros
       End If
       ' Content of different types is never equal, in any build.
       If Me.GetType() IsNot other.GetType() Then Return False
-      Debug.Assert(Me.GetType() Is other.GetType(), $"*** {Me.GetType()} *** = *** {other.GetType()}")
       ' Object.Equals treats two Nothing attributes as equal.
       Return Object.Equals(Attribs, other.Attribs)
     End Function
