@@ -469,9 +469,7 @@ Namespace Grasshopper.Rhinoceros.Model
 
         If Me.Hidden.GetValueOrDefault() Then
           builder.Append(separator).Append("Hidden")
-          If Me.Hidden.Value Then
-            builder.Append("("c).Append(If(Me.HiddenOnModel.GetValueOrDefault(), "Model", "")).Append(If(Me.HiddenOnNewDetail.GetValueOrDefault(), "Detail", "")).Append(")")
-          End If
+          builder.Append("("c).Append(If(Me.HiddenOnModel.GetValueOrDefault(), "Model", "")).Append(If(Me.HiddenOnNewDetail.GetValueOrDefault(), "Detail", "")).Append(")")
         End If
         If Me.Locked.GetValueOrDefault() Then
           builder.Append(separator).Append("Lock")
