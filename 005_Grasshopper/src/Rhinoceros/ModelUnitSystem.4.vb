@@ -373,14 +373,8 @@ Namespace Grasshopper.Rhinoceros
         End If
 
         Dim b As UnitSystem
-        Dim x As Value
-        If TryParse(input, b) Then
-          x = New Value(b)
-        Else
-          Return Nothing
-        End If
-
-        Return x
+        If TryParse(input, b) Then Return New Value(b)
+        Return Nothing
       End If
 
       If TypeOf source Is Value? Then
