@@ -183,18 +183,10 @@ Namespace Grasshopper.Rhinoceros.Params
     ''' </summary>
     ''' <param name="reader"></param>
     Public Overrides Function Read(ByVal reader As GH_IO.Serialization.GH_IReader) As Boolean
+      ' An older file stores only an "AttributesSource" byte, where 1 selects the UserText property
+      ' and any other value selects none.
       Dim oldSource As Byte
-      ' An older byte setting maps 1 to "UserText" and anything else to no expression. The string
-      ' settings read next override it when present.
-      If reader.TryGetByte("AttributesSource", oldSource) Then
-        If oldSource = 1 Then
-          Me.BaseType = "Model Object"
-          Me.BaseProperty = "UserText"
-        Else
-          Me.BaseType = "Model Object"
-          Me.BaseProperty = String.Empty
-        End If
-      End If
+      reader.TryGetByte("AttributesSource", oldSource)
       If (Not reader.TryGetString("BaseType", Me.BaseType)) Then
         Me.BaseType = "Model Object"
       End If
