@@ -137,7 +137,7 @@ Namespace Grasshopper.Rhinoceros.Render.Params
     ''' Yields the content itself when it is a texture, then textures reached through its sibling
     ''' chain, then those under its first child.
     ''' </summary>
-    Private Iterator Function GetChildTextures(content As RenderContent) As IEnumerable(Of RenderTexture)
+    Friend Shared Iterator Function GetChildTextures(content As RenderContent) As IEnumerable(Of RenderTexture)
       If TypeOf content Is RenderTexture Then
         Yield DirectCast(content, RenderTexture)
       End If

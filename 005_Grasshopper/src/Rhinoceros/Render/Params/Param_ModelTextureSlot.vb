@@ -56,36 +56,6 @@ Namespace Grasshopper.Rhinoceros.Render.Params
 
 
     ''' <summary>
-    ''' Yields the content itself if it is a texture. It then yields textures found through its
-    ''' later siblings, then those found through its first child and that child's own siblings.
-    ''' </summary>
-    Private Iterator Function GetChildTextures(ByVal content As RenderContent) As IEnumerable(Of RenderTexture)
-      If TypeOf content Is RenderTexture Then
-        Yield DirectCast(content, RenderTexture)
-      End If
-
-      Dim sibling As RenderContent = content.NextSibling
-      While sibling IsNot Nothing
-        If TypeOf sibling Is RenderTexture Then
-          Yield DirectCast(sibling, RenderTexture)
-        End If
-        If sibling.FirstChild IsNot Nothing Then
-          For Each texture As RenderTexture In GetChildTextures(sibling.FirstChild)
-            Yield texture
-          Next
-        End If
-        sibling = sibling.NextSibling
-      End While
-
-      Dim child As RenderContent = content.FirstChild
-      If child IsNot Nothing Then
-        For Each texture As RenderTexture In GetChildTextures(child)
-          Yield texture
-        Next
-      End If
-    End Function
-
-    ''' <summary>
     ''' Only the first persistent value seeds the prompt. Persistent data is cleared before
     ''' prompting, and the edited slot is returned through value.
     ''' </summary>
@@ -216,7 +186,7 @@ Namespace Grasshopper.Rhinoceros.Render.Params
                 ' Searches textures under document materials, environments and textures, sorted by
                 ' name. The first match wins, so a duplicate name resolves to the first in name
                 ' order.
-                For Each texture As RenderTexture In Enumerable.OrderBy(Of RenderTexture, String)(Enumerable.Concat(Of RenderTexture)(Enumerable.Concat(Of RenderTexture)(Enumerable.SelectMany(Of RenderMaterial, RenderTexture)(rhinoDoc.RenderMaterials, Function(x As RenderMaterial) Me.GetChildTextures(CType(x, RenderContent))), Enumerable.SelectMany(Of RenderEnvironment, RenderTexture)(rhinoDoc.RenderEnvironments, Function(x As RenderEnvironment) Me.GetChildTextures(CType(x, RenderContent)))), Enumerable.SelectMany(Of RenderTexture, RenderTexture)(rhinoDoc.RenderTextures, Function(x As RenderTexture) Me.GetChildTextures(CType(x, RenderContent)))), Function(x As RenderTexture) CType(x, RenderContent).Name)
+                For Each texture As RenderTexture In Enumerable.OrderBy(Of RenderTexture, String)(Enumerable.Concat(Of RenderTexture)(Enumerable.Concat(Of RenderTexture)(Enumerable.SelectMany(Of RenderMaterial, RenderTexture)(rhinoDoc.RenderMaterials, Function(x As RenderMaterial) Param_ModelRenderTexture.GetChildTextures(CType(x, RenderContent))), Enumerable.SelectMany(Of RenderEnvironment, RenderTexture)(rhinoDoc.RenderEnvironments, Function(x As RenderEnvironment) Param_ModelRenderTexture.GetChildTextures(CType(x, RenderContent)))), Enumerable.SelectMany(Of RenderTexture, RenderTexture)(rhinoDoc.RenderTextures, Function(x As RenderTexture) Param_ModelRenderTexture.GetChildTextures(CType(x, RenderContent)))), Function(x As RenderTexture) CType(x, RenderContent).Name)
                   ' Only the typed name is trimmed, not the texture name.
                   If gs.StringResult().Trim() = texture.Name Then
                     texture_slot_texture = New ModelRenderTexture(texture)
