@@ -396,10 +396,8 @@ Public MustInherit Class Component_DotNET_GenericScript
                     Me.AddRuntimeMessage(Grasshopper.Kernel.GH_RuntimeMessageLevel.Error, String.Format("Referenced assembly {0} does not exist", Path.GetFileName(assem_loc)))
                 Else
                     Try
-                        Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(assem_loc)
-                        If asm Is Nothing Then
-                            Me.AddRuntimeMessage(Grasshopper.Kernel.GH_RuntimeMessageLevel.Error, String.Format("Referenced assembly {0} could not be loaded", Path.GetFileName(assem_loc)))
-                        End If
+                        ' LoadFrom throws on every failure rather than returning Nothing.
+                        System.Reflection.Assembly.LoadFrom(assem_loc)
                     Catch ex As Exception
                         Me.AddRuntimeMessage(Grasshopper.Kernel.GH_RuntimeMessageLevel.Error, String.Format("Referenced assembly {0} could not be loaded", Path.GetFileName(assem_loc)))
                     End Try
