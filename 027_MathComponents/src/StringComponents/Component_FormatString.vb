@@ -63,15 +63,9 @@ Public Class Component_FormatString
         ' Input i feeds placeholder {i-1}, since input 0 is the format text itself.
         For i As Integer = 1 To Params.Input.Count - 1
             Dim obj As IGH_Goo = Nothing
-            ' An input that yields no data still takes its slot, so the values after it keep
-            ' their placeholder numbers.
-            If Not (DA.GetData(i, obj)) Then
-                values.Add(Nothing)
-                Continue For
-            End If
-            If obj Is Nothing Then
-                ' A null item still takes its slot, so the placeholder numbering after it stays
-                ' aligned.
+            If Not (DA.GetData(i, obj)) OrElse obj Is Nothing Then
+                ' An input that yields no data or a null item still takes its slot, so the
+                ' placeholder numbering after it stays aligned.
                 values.Add(Nothing)
                 Continue For
             End If
