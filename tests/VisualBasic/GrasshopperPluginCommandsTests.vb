@@ -245,24 +245,11 @@ Public Class GrasshopperPluginCommandsTests
       Dim number As New Param_Number()
       Dim topic As String = Path.Combine(folder, String.Format("{0}.{1}.{2}.htm", number.Category, number.SubCategory, number.ComponentGuid))
       Assert.True(File.Exists(topic), topic)
-      Assert.Contains(Path.GetFileName(topic), File.ReadAllText(summary))
-    Finally
-      Grasshopper.Instances.Settings.SetValue("Help:ExportFolder", saved)
-      Directory.Delete(folder, True)
-    End Try
-  End Sub
-
-  <Fact>
-  Public Sub ExportHelpSummaryShowsOnlyTheIconsThatWereWritten()
-    Dim folder As String = Path.Combine(Path.GetTempPath(), "gh_help_" & Guid.NewGuid().ToString("N"))
-    Directory.CreateDirectory(folder)
-    Dim saved As String = Grasshopper.Instances.Settings.GetValue("Help:ExportFolder", String.Empty)
-    Grasshopper.Instances.Settings.SetValue("Help:ExportFolder", folder)
-    Try
-      Assert.Contains("Command GrasshopperExportHelp: success", RunAnswering(Of Form)("GrasshopperExportHelp", Function(f) f.Text.Contains("Browse"), Sub(dialog) Click(dialog, "OK")))
-      Dim summary As String = File.ReadAllText(Directory.GetFiles(folder, "* Help Summary.htm").Single())
-      ' Components without an icon are listed without an image.
-      For Each image As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(summary, "<img src=""([^""]+\.png)"">")
+      Dim summaryText As String = File.ReadAllText(summary)
+      Assert.Contains(Path.GetFileName(topic), summaryText)
+      ' Components without an icon are listed without an image: the summary shows only the icons
+      ' that were written.
+      For Each image As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(summaryText, "<img src=""([^""]+\.png)"">")
         Assert.True(File.Exists(Path.Combine(folder, image.Groups(1).Value)), image.Value)
       Next
     Finally

@@ -177,10 +177,8 @@ Public Class RhinocerosModelTests
     anchors.PersistentData.Append(New ModelEarthAnchorPoint(New EarthAnchorPoint() With {.EarthBasepointLatitude = 47.5, .EarthBasepointLongitude = -122.25}))
     Dim document As New GH_Document() With {.Enabled = True}
     document.AddObject(anchors, False)
-    Dim menu As New System.Windows.Forms.ContextMenuStrip()
-    anchors.AppendMenuItems(menu)
     ' Nothing is typed at the prompt, so it is cancelled.
-    menu.Items.OfType(Of System.Windows.Forms.ToolStripItem)().Single(Function(i) i.Text = "Set Earth coordinates manually").PerformClick()
+    KernelJobsHostTests.Click(anchors, "Set Earth coordinates manually")
     Assert.Equal(47.5, anchors.PersistentData.Single().Latitude.Value)
   End Sub
 

@@ -351,7 +351,7 @@ Public Class SurfaceComponentsTests
     Assert.False(srf.IsPointOnFace(3, 3))
     ' A box has six faces: it is refused and the surface keeps its face.
     Dim face As Brep = srf.Value
-    Assert.Throws(Of InvalidOperationException)(Sub() srf.Value = New Box(Plane.WorldXY, New Interval(0, 1), New Interval(0, 1), New Interval(0, 1)).ToBrep())
+    Assert.Throws(Of InvalidOperationException)(Sub() srf.Value = BoxBrep().Value)
     Assert.Same(face, srf.Value)
   End Sub
 
