@@ -165,24 +165,24 @@ namespace JalleZa.Api
 					return typedMessageFolderUpdated;
 
 				case EventType.CalculationGroupCreated:
-					var typedMessageOfferCreated = FromJson<IntegerMessage>(message);
-					CalculationGroupCreated?.Invoke(typedMessageOfferCreated);
-					return typedMessageOfferCreated;
+					var typedMessageCalculationGroupCreated = FromJson<IntegerMessage>(message);
+					CalculationGroupCreated?.Invoke(typedMessageCalculationGroupCreated);
+					return typedMessageCalculationGroupCreated;
 
 				case EventType.CalculationGroupDeleted:
-					var typedMessageOfferDeleted = FromJson<IntegerMessage>(message);
-					CalculationGroupDeleted?.Invoke(typedMessageOfferDeleted);
-					return typedMessageOfferDeleted;
+					var typedMessageCalculationGroupDeleted = FromJson<IntegerMessage>(message);
+					CalculationGroupDeleted?.Invoke(typedMessageCalculationGroupDeleted);
+					return typedMessageCalculationGroupDeleted;
 
 				case EventType.CalculationGroupMoved:
-					var typedMessageOfferMoved = FromJson<IntegerMessage>(message);
-					CalculationGroupMoved?.Invoke(typedMessageOfferMoved);
-					return typedMessageOfferMoved;
+					var typedMessageCalculationGroupMoved = FromJson<IntegerMessage>(message);
+					CalculationGroupMoved?.Invoke(typedMessageCalculationGroupMoved);
+					return typedMessageCalculationGroupMoved;
 
 				case EventType.CalculationGroupUpdated:
-					var typedMessageOfferUpdated = FromJson<IntegerMessage>(message);
-					CalculationGroupUpdated?.Invoke(typedMessageOfferUpdated);
-					return typedMessageOfferUpdated;
+					var typedMessageCalculationGroupUpdated = FromJson<IntegerMessage>(message);
+					CalculationGroupUpdated?.Invoke(typedMessageCalculationGroupUpdated);
+					return typedMessageCalculationGroupUpdated;
 
 				// Calculation
 
@@ -219,19 +219,19 @@ namespace JalleZa.Api
 					return typedMessageComponentUpdated;
 
 				case EventType.CalculationGroupComponentCreated:
-					var typedMessageOfferComponentCreated = FromJson<IntegerMessage>(message);
-					CalculationGroupComponentCreated?.Invoke(typedMessageOfferComponentCreated);
-					return typedMessageOfferComponentCreated;
+					var typedMessageCalculationGroupComponentCreated = FromJson<IntegerMessage>(message);
+					CalculationGroupComponentCreated?.Invoke(typedMessageCalculationGroupComponentCreated);
+					return typedMessageCalculationGroupComponentCreated;
 
 				case EventType.CalculationGroupComponentDeleted:
-					var typedMessageOfferComponentDeleted = FromJson<IntegerMessage>(message);
-					CalculationGroupComponentDeleted?.Invoke(typedMessageOfferComponentDeleted);
-					return typedMessageOfferComponentDeleted;
+					var typedMessageCalculationGroupComponentDeleted = FromJson<IntegerMessage>(message);
+					CalculationGroupComponentDeleted?.Invoke(typedMessageCalculationGroupComponentDeleted);
+					return typedMessageCalculationGroupComponentDeleted;
 
 				case EventType.CalculationGroupComponentUpdated:
-					var typedMessageOfferComponentUpdated = FromJson<IntegerMessage>(message);
-					CalculationGroupComponentUpdated?.Invoke(typedMessageOfferComponentUpdated);
-					return typedMessageOfferComponentUpdated;
+					var typedMessageCalculationGroupComponentUpdated = FromJson<IntegerMessage>(message);
+					CalculationGroupComponentUpdated?.Invoke(typedMessageCalculationGroupComponentUpdated);
+					return typedMessageCalculationGroupComponentUpdated;
 
 				// Component relations
 				case EventType.ComponentRelationsUpdated:
