@@ -18,14 +18,14 @@ namespace Ed.Eto.forms
         /// on each paint.
         /// </summary>
         Func<(ObservableCollection<SignatureHelpItem>, int, int)> getSigDataFunc;
-        Action<int, int> sch;
+        Action<int, int> setClientSize;
 
-        public SignatureHelpDrawable(Func<(ObservableCollection<SignatureHelpItem>, int, int)> getSigDataFunc, Action<int, int> sch) : base()
+        public SignatureHelpDrawable(Func<(ObservableCollection<SignatureHelpItem>, int, int)> getSigDataFunc, Action<int, int> setClientSize) : base()
         {
             this.getSigDataFunc = getSigDataFunc;
-            this.sch = sch;
+            this.setClientSize = setClientSize;
             this.ClientSize = new Size(100, 20);
-            this.sch = sch;
+            this.setClientSize = setClientSize;
 
         }
 
@@ -53,10 +53,10 @@ namespace Ed.Eto.forms
 
             float top = 2;
 
-            var activeSignatureX = getSigDataFunc();
-            var signatureHelpItems = activeSignatureX.Item1;
-            var activeSignature = activeSignatureX.Item2;
-            var activeParamIndex = activeSignatureX.Item3;
+            var sigData = getSigDataFunc();
+            var signatureHelpItems = sigData.Item1;
+            var activeSignature = sigData.Item2;
+            var activeParamIndex = sigData.Item3;
             // The active signature index must be within the item list, or this indexer throws.
             var activeSignatureHelpItem = signatureHelpItems[activeSignature];
 
@@ -64,12 +64,12 @@ namespace Ed.Eto.forms
             string sigDisplay = string.Format("({0} of {1}) ", activeSignature + 1, signatureHelpItems.Count);
             // Keeps only the text before the first "(". The label must contain "(", otherwise
             // IndexOf returns -1 and Substring throws.
-            string methodAndParameters = activeSignatureHelpItem.label.Substring(0, activeSignatureHelpItem.label.IndexOf("("));
+            string methodName = activeSignatureHelpItem.label.Substring(0, activeSignatureHelpItem.label.IndexOf("("));
             // write the signature
             var pf_sig = new FormattedText
             {
                 Font = fnt_regular,
-                Text = sigDisplay + methodAndParameters + "("
+                Text = sigDisplay + methodName + "("
             };
 
             var pf_sigDescription = new FormattedText
@@ -124,11 +124,11 @@ namespace Ed.Eto.forms
                 };
                 // Clamped so an index past the last parameter shows the last one. For example,
                 // index 5 with 3 parameters shows parameter 2.
-                var parmitmidx = Math.Min(activeParamIndex, activeSignatureHelpItem.parameters.Count - 1);
+                var paramIndex = Math.Min(activeParamIndex, activeSignatureHelpItem.parameters.Count - 1);
                 var pf_activeParamTitle = new FormattedText
                 {
                     Font = fnt_bold_param,
-                    Text = parameterTitlePrep(activeSignatureHelpItem.parameters[parmitmidx].label)
+                    Text = parameterTitlePrep(activeSignatureHelpItem.parameters[paramIndex].label)
                 };
                 e.Graphics.DrawText(pf_activeParamTitle, new PointF(left, top));
 
@@ -137,7 +137,7 @@ namespace Ed.Eto.forms
                 var pf_activeParamDescription = new FormattedText
                 {
                     Font = fnt_regular,
-                    Text = parameterDescriptionPrep(activeSignatureHelpItem.parameters[parmitmidx].documentation)
+                    Text = parameterDescriptionPrep(activeSignatureHelpItem.parameters[paramIndex].documentation)
                 };
                 e.Graphics.DrawText(pf_activeParamDescription, new PointF(left, top));
             }

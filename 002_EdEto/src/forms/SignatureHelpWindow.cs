@@ -123,7 +123,7 @@ namespace Ed.Eto.forms
 
         private void Init(Action callWhenClosing)
         {
-            sigHelpDw = new SignatureHelpDrawable(getSigDataFunc: getSigData, sch: SetClientSize);
+            sigHelpDw = new SignatureHelpDrawable(getSigDataFunc: getSigData, setClientSize: SetClientSize);
 
             this.ClientSize = new Size(600, 200);
             this.WindowStyle = WindowStyle.None;
