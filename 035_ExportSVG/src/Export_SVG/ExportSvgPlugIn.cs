@@ -99,9 +99,9 @@ namespace Export_SVG
         XmlDocument xmldoc;
         // Extra pages are numbered from 2, so a three-page export writes name.svg, name_2.svg and
         // name_3.svg.
-        var headerAdded = 2;
+        var pageNumber = 2;
         // Stays false for the first page only, which keeps the chosen filename unchanged.
-        var first = false;
+        var pastFirst = false;
 
         foreach(var c in captureSettings)
         {
@@ -118,8 +118,8 @@ namespace Export_SVG
             if (directory == null)
               return WriteFileResult.Failure;
             var newName = filename;
-            if (first) {
-              newName = Path.Combine(directory, name + "_" + headerAdded + ".svg");
+            if (pastFirst) {
+              newName = Path.Combine(directory, name + "_" + pageNumber + ".svg");
             }
             // An existing file with the target name is deleted first so it gets replaced.
             if (File.Exists(newName)) {
@@ -130,16 +130,16 @@ namespace Export_SVG
 
             // Only the numbered extra files are reported; the first page is written under the name
             // the user chose.
-            if ((File.Exists(newName) & first)) {
+            if ((File.Exists(newName) & pastFirst)) {
               WriteLine(LocalizeString("File successfully saved as", 2) + " " + newName);
             }
 
-            if (first) {
-              headerAdded += 1;
+            if (pastFirst) {
+              pageNumber += 1;
             }
 
             // Set after the first page has been written so every later page gets a numbered name.
-            first = true;
+            pastFirst = true;
           } else {
             SaveXmlWithCultureInfoSet(xmldoc, filename);
           }
