@@ -150,10 +150,10 @@ namespace GH_Util
             ScanNumEnd(text0, index0, ref scanEnd0, ref nonzeroStart0);
             ScanNumEnd(text1, index1, ref scanEnd1, ref nonzeroStart1);
 
-            // end0 keeps the run's start before index0 moves to its last digit.
-            Int32 end0 = index0;
+            // start0 keeps the run's start before index0 moves to its last digit.
+            Int32 start0 = index0;
             index0 = scanEnd0 - 1;
-            Int32 end1 = index1;
+            Int32 start1 = index1;
             index1 = scanEnd1 - 1;
 
             // Compare lengths of numbers without leading zeros
@@ -183,9 +183,9 @@ namespace GH_Util
             }
 
             // If equal, the one with more leading zeros comes first
-            Int32 zeros0 = nonzeroStart0 - end0;
+            Int32 zeros0 = nonzeroStart0 - start0;
             // Example: "007" against "7" gives zeros 2 and 0, so "007" sorts first.
-            Int32 zeros1 = nonzeroStart1 - end1;
+            Int32 zeros1 = nonzeroStart1 - start1;
             if (zeros0 == zeros1)
             {
                 // If the number ofleading zeros is the same, then do
