@@ -21,7 +21,7 @@ Module ImageStitcherModule
         Dim g As Graphics
         Dim thFormat As PixelFormat
         Dim width, height, tileWidth, tileHeight As Integer
-        Dim w As Long
+        Dim byteCount As Long
 
         System.Console.BackgroundColor = ConsoleColor.Black
         System.Console.ForegroundColor = ConsoleColor.White
@@ -95,15 +95,15 @@ Module ImageStitcherModule
                 thFormat = PixelFormat.Format32bppArgb
                 ' Converting to Int64 before multiplying keeps large sizes from overflowing Int32.
                 ' For example, 10000 × 8000 × 4 = 320,000,000 bytes.
-                w = Convert.ToInt64(width) * CLng(height) * 4
+                byteCount = Convert.ToInt64(width) * CLng(height) * 4
             Else
                 thFormat = PixelFormat.Format24bppRgb
-                w = Convert.ToInt64(width) * CLng(height) * 3
+                byteCount = Convert.ToInt64(width) * CLng(height) * 3
             End If
-            Console.WriteLine("The fully stitched image will require {0:#,0} bytes in memory.", w)
+            Console.WriteLine("The fully stitched image will require {0:#,0} bytes in memory.", byteCount)
             ' This divides by 1,048,576, while the summary below divides by 1,000,000. So
             ' 320,000,000 bytes shows as about 305 MB here and 320MB there.
-            Console.WriteLine("This roughly equals {0:0} MB.", w / (1024 * 1024))
+            Console.WriteLine("This roughly equals {0:0} MB.", byteCount / (1024 * 1024))
             Console.WriteLine()
         Catch ex As Exception
             Console.ForegroundColor = ConsoleColor.Red
@@ -120,7 +120,7 @@ Module ImageStitcherModule
         Console.WriteLine(String.Format("Target path:       {0}", targetPath))
         Console.WriteLine(String.Format("Target dimensions: {0} × {1}", width, height))
         Console.WriteLine(String.Format("Tile   dimensions: {0} × {1}", tileWidth, tileHeight))
-        Console.WriteLine(String.Format("Memory size:       {0:0}MB", w / 1000000))
+        Console.WriteLine(String.Format("Memory size:       {0:0}MB", byteCount / 1000000))
 
         ' Check and make sure that the source folder exists
         If Not Directory.Exists(sourceDirectory) Then
