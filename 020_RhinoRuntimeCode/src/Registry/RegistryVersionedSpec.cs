@@ -256,7 +256,7 @@ namespace Rhino.Runtime.Code.Registry
       spec = spec.Trim();
       var tax = string.Empty;
       var ver = string.Empty;
-      var nimported = false;
+      var numericVersion = false;
       var parseMode = 0;
 
       // default is taxonomy
@@ -297,8 +297,8 @@ namespace Rhino.Runtime.Code.Registry
             if (char.IsDigit(c))
             {
               // continue skips the mode-2 line below, which would otherwise prepend the same digit
-              // twice. nimported records that the version began with a digit.
-              if (parseMode == 0) { parseMode = 2; ver = $"{c}{string.Empty}"; nimported = true; continue; }
+              // twice. numericVersion records that the version began with a digit.
+              if (parseMode == 0) { parseMode = 2; ver = $"{c}{string.Empty}"; numericVersion = true; continue; }
               if (parseMode == 2) ver = $"{c}{ver}";
               if (parseMode == 4) tax = $"{c}{tax}";
             }
@@ -319,7 +319,7 @@ namespace Rhino.Runtime.Code.Registry
       // Trailing letters that do not form a version belong to the taxonomy and are appended back.
       // "a.b" scans as tax "a." and ver "b", then becomes taxonomy "a.b". "rhino" becomes taxonomy
       // "rhino" with any version.
-      if (!nimported && !SpecVersion.TryParse(ver, out var _))
+      if (!numericVersion && !SpecVersion.TryParse(ver, out var _))
       {
         tax += ver;
         ver = string.Empty;
@@ -469,8 +469,8 @@ namespace Rhino.Runtime.Code.Registry
       public SpecVersion(int major) : base(4, partAny, major)
       {
         // Major never fails this check. A negative major is stored as a wildcard.
-        if (TryCheckPart(m_partAny, "Major", m_parts[0], MAJOR_INIT, out var vvalue, out var errorMsg))
-          m_parts[0] = vvalue;
+        if (TryCheckPart(m_partAny, "Major", m_parts[0], MAJOR_INIT, out var normalized, out var errorMsg))
+          m_parts[0] = normalized;
         else
           throw new RegistryException(errorMsg);
 
@@ -486,15 +486,15 @@ namespace Rhino.Runtime.Code.Registry
       /// <param name="minor">The minor version.</param>
       public SpecVersion(int major, int minor) : base(4, partAny, major, minor)
       {
-        if (TryCheckPart(m_partAny, "Major", m_parts[0], MAJOR_INIT, out var vvalue, out var errorMsg))
-          m_parts[0] = vvalue;
+        if (TryCheckPart(m_partAny, "Major", m_parts[0], MAJOR_INIT, out var normalized, out var errorMsg))
+          m_parts[0] = normalized;
         else
           throw new RegistryException(errorMsg);
 
         // Checked after Major is normalized, so major -5 becomes a wildcard first and a minor of 2
         // is then rejected with RegistryException.
-        if (TryCheckPart(m_partAny, "Minor", m_parts[1], m_parts[0], out vvalue, out errorMsg))
-          m_parts[1] = vvalue;
+        if (TryCheckPart(m_partAny, "Minor", m_parts[1], m_parts[0], out normalized, out errorMsg))
+          m_parts[1] = normalized;
         else
           throw new RegistryException(errorMsg);
 
@@ -511,19 +511,19 @@ namespace Rhino.Runtime.Code.Registry
       /// <param name="patch">The patch version.</param>
       public SpecVersion(int major, int minor, int patch) : base(4, partAny, major, minor, patch)
       {
-        if (TryCheckPart(m_partAny, "Major", m_parts[0], MAJOR_INIT, out var vvalue, out var errorMsg))
-          m_parts[0] = vvalue;
+        if (TryCheckPart(m_partAny, "Major", m_parts[0], MAJOR_INIT, out var normalized, out var errorMsg))
+          m_parts[0] = normalized;
         else
           throw new RegistryException(errorMsg);
 
-        if (TryCheckPart(m_partAny, "Minor", m_parts[1], m_parts[0], out vvalue, out errorMsg))
-          m_parts[1] = vvalue;
+        if (TryCheckPart(m_partAny, "Minor", m_parts[1], m_parts[0], out normalized, out errorMsg))
+          m_parts[1] = normalized;
         else
           throw new RegistryException(errorMsg);
 
         // Patch must be a wildcard whenever Minor is.
-        if (TryCheckPart(m_partAny, "Patch", m_parts[2], m_parts[1], out vvalue, out errorMsg))
-          m_parts[2] = vvalue;
+        if (TryCheckPart(m_partAny, "Patch", m_parts[2], m_parts[1], out normalized, out errorMsg))
+          m_parts[2] = normalized;
         else
           throw new RegistryException(errorMsg);
 
@@ -541,24 +541,24 @@ namespace Rhino.Runtime.Code.Registry
       /// <param name="build">The build version.</param>
       public SpecVersion(int major, int minor, int patch, int build) : base(4, partAny, major, minor, patch, build)
       {
-        if (TryCheckPart(m_partAny, "Major", m_parts[0], MAJOR_INIT, out var vvalue, out var errorMsg))
-          m_parts[0] = vvalue;
+        if (TryCheckPart(m_partAny, "Major", m_parts[0], MAJOR_INIT, out var normalized, out var errorMsg))
+          m_parts[0] = normalized;
         else
           throw new RegistryException(errorMsg);
 
-        if (TryCheckPart(m_partAny, "Minor", m_parts[1], m_parts[0], out vvalue, out errorMsg))
-          m_parts[1] = vvalue;
+        if (TryCheckPart(m_partAny, "Minor", m_parts[1], m_parts[0], out normalized, out errorMsg))
+          m_parts[1] = normalized;
         else
           throw new RegistryException(errorMsg);
 
-        if (TryCheckPart(m_partAny, "Patch", m_parts[2], m_parts[1], out vvalue, out errorMsg))
-          m_parts[2] = vvalue;
+        if (TryCheckPart(m_partAny, "Patch", m_parts[2], m_parts[1], out normalized, out errorMsg))
+          m_parts[2] = normalized;
         else
           throw new RegistryException(errorMsg);
 
         // Build must be a wildcard whenever Patch is.
-        if (TryCheckPart(m_partAny, "Build", m_parts[3], m_parts[2], out vvalue, out errorMsg))
-          m_parts[3] = vvalue;
+        if (TryCheckPart(m_partAny, "Build", m_parts[3], m_parts[2], out normalized, out errorMsg))
+          m_parts[3] = normalized;
         else
           throw new RegistryException(errorMsg);
 
@@ -575,23 +575,23 @@ namespace Rhino.Runtime.Code.Registry
       {
         // System.Version's Build fills Patch and its Revision fills Build, and their -1 for unset
         // becomes a wildcard. A null version throws NullReferenceException before this body runs.
-        if (TryCheckPart(m_partAny, "Major", m_parts[0], MAJOR_INIT, out var vvalue, out var errorMsg))
-          m_parts[0] = vvalue;
+        if (TryCheckPart(m_partAny, "Major", m_parts[0], MAJOR_INIT, out var normalized, out var errorMsg))
+          m_parts[0] = normalized;
         else
           throw new RegistryException(errorMsg);
 
-        if (TryCheckPart(m_partAny, "Minor", m_parts[1], m_parts[0], out vvalue, out errorMsg))
-          m_parts[1] = vvalue;
+        if (TryCheckPart(m_partAny, "Minor", m_parts[1], m_parts[0], out normalized, out errorMsg))
+          m_parts[1] = normalized;
         else
           throw new RegistryException(errorMsg);
 
-        if (TryCheckPart(m_partAny, "Patch", m_parts[2], m_parts[1], out vvalue, out errorMsg))
-          m_parts[2] = vvalue;
+        if (TryCheckPart(m_partAny, "Patch", m_parts[2], m_parts[1], out normalized, out errorMsg))
+          m_parts[2] = normalized;
         else
           throw new RegistryException(errorMsg);
 
-        if (TryCheckPart(m_partAny, "Build", m_parts[3], m_parts[2], out vvalue, out errorMsg))
-          m_parts[3] = vvalue;
+        if (TryCheckPart(m_partAny, "Build", m_parts[3], m_parts[2], out normalized, out errorMsg))
+          m_parts[3] = normalized;
         else
           throw new RegistryException(errorMsg);
 
@@ -727,30 +727,30 @@ namespace Rhino.Runtime.Code.Registry
       {
         // Same chain as the constructors, applied to parsed parts without building an instance.
         // Each part is checked against the normalized part before it.
-        if (!TryCheckPart(partAny, "Major", major, MAJOR_INIT, out var mtemp, out errorMsg))
+        if (!TryCheckPart(partAny, "Major", major, MAJOR_INIT, out var normalizedMajor, out errorMsg))
           return false;
 
-        major = mtemp;
+        major = normalizedMajor;
 
-        if (!TryCheckPart(partAny, "Minor", minor, major, out var ntemp, out errorMsg))
+        if (!TryCheckPart(partAny, "Minor", minor, major, out var normalizedMinor, out errorMsg))
           return false;
 
-        minor = ntemp;
+        minor = normalizedMinor;
 
-        if (!TryCheckPart(partAny, "Patch", patch, minor, out var ptemp, out errorMsg))
+        if (!TryCheckPart(partAny, "Patch", patch, minor, out var normalizedPatch, out errorMsg))
           return false;
 
-        patch = ptemp;
+        patch = normalizedPatch;
 
-        if (!TryCheckPart(partAny, "Build", build, patch, out var btemp, out errorMsg))
+        if (!TryCheckPart(partAny, "Build", build, patch, out var normalizedBuild, out errorMsg))
           return false;
 
         return true;
       }
 
-      private static bool TryCheckPart(int partAny, string name, int value, int previous, out int vvalue, out string errorMsg)
+      private static bool TryCheckPart(int partAny, string name, int value, int previous, out int normalized, out string errorMsg)
       {
-        vvalue = 0;
+        normalized = 0;
         errorMsg = null;
 
         // A specific part may not follow a wildcard, so "1.*.3" fails on Patch.
@@ -761,7 +761,7 @@ namespace Rhino.Runtime.Code.Registry
         }
 
         // Any negative value, not just -1, becomes the wildcard.
-        vvalue = value > -1 ? value : partAny;
+        normalized = value > -1 ? value : partAny;
         return true;
       }
 
