@@ -373,13 +373,13 @@ namespace Rhino.Runtime.Code.Editing
     private void ExpandEvents(P path, TypeDefinition typeDef)
     {
       var uri = new Uri($"{path.Uri}events/", UriKind.Relative);
-      var eventss = new P(typeDef, EditorLibraryKind.Event, uri, "Events");
+      var events = new P(typeDef, EditorLibraryKind.Event, uri, "Events");
 
       foreach (var evt in GetEvents(this, uri, typeDef))
-        eventss.Add(evt);
+        events.Add(evt);
 
-      if (eventss.Entries.Count > 0)
-        path.Add(eventss);
+      if (events.Entries.Count > 0)
+        path.Add(events);
     }
 
     private void ExpandValues(P path, TypeDefinition typeDef)
