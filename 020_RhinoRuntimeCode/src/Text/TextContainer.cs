@@ -59,8 +59,8 @@ namespace Rhino.Runtime.Code.Text
     {
       // Transforms under OnlyTransformOnSet or AlwaysTransform. If Transform returns false, the
       // raw text is stored and reported as untransformed.
-      var alwayx = TextTransformPolicy.AlwaysTransform == TransformPolicy;
-      if ((TextTransformPolicy.OnlyTransformOnSet == TransformPolicy || alwayx)
+      var alwaysTransform = TextTransformPolicy.AlwaysTransform == TransformPolicy;
+      if ((TextTransformPolicy.OnlyTransformOnSet == TransformPolicy || alwaysTransform)
         && Transform(text, out var xformed))
       {
         return SetText(xformed, true);
@@ -78,8 +78,8 @@ namespace Rhino.Runtime.Code.Text
 
       if (GetText().TryPatch(patch, out var xformed))
       {
-        var alwayx = TextTransformPolicy.AlwaysTransform == TransformPolicy;
-        if ((TextTransformPolicy.OnlyTransformOnPatch == TransformPolicy || alwayx)
+        var alwaysTransform = TextTransformPolicy.AlwaysTransform == TransformPolicy;
+        if ((TextTransformPolicy.OnlyTransformOnPatch == TransformPolicy || alwaysTransform)
           && Transform(xformed, out var xformed2))
         {
           return SetText(xformed2, true);
@@ -114,8 +114,8 @@ namespace Rhino.Runtime.Code.Text
 
       if (changed)
       {
-        var alwayx = TextTransformPolicy.AlwaysTransform == TransformPolicy;
-        if ((TextTransformPolicy.OnlyTransformOnPatch == TransformPolicy || alwayx)
+        var alwaysTransform = TextTransformPolicy.AlwaysTransform == TransformPolicy;
+        if ((TextTransformPolicy.OnlyTransformOnPatch == TransformPolicy || alwaysTransform)
           && Transform(currentText, out var xformed))
         {
           return SetText(xformed, true);
