@@ -3089,9 +3089,9 @@ namespace Rhino.Runtime.Code
       }
       public TextChange Set(IEnumerable<PackageSpecEntry> pkgSpecEntries)
       {
-        var rodSpecDirectives = pkgSpecEntries.ToArray();
+        var entries = pkgSpecEntries.ToArray();
         // With no entries the text stays unchanged and NoChange is returned.
-        if (rodSpecDirectives.Length == 0)
+        if (entries.Length == 0)
           return TextChange.NoChange;
 
         // Directives are joined with the text's own line ending and inserted together at the first
@@ -3100,9 +3100,9 @@ namespace Rhino.Runtime.Code
         var directive = string.Join
         (
           lineEnding,
-          rodSpecDirectives.Select(e => e.Directive.Text)
+          entries.Select(e => e.Directive.Text)
         );
-        var position = rodSpecDirectives[0].Range.Start;
+        var position = entries[0].Range.Start;
         var patch = m_code.Text.GetPatchToPosition(position);
         directive = !string.IsNullOrEmpty(patch.Text) ? directive : directive + lineEnding;
 
