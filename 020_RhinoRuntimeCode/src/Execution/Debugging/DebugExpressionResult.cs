@@ -79,9 +79,7 @@ namespace Rhino.Runtime.Code.Execution.Debugging
         /// </summary>
         IDebugExpressionResult[] IDebugExpressionResult.Expand()
         {
-            var expanded = Expand();
-
-            return expanded;
+            return Expand();
         }
 
 #endregion
