@@ -73,9 +73,9 @@ namespace Rhino.Runtime.Code.Languages
     {
       if (base.Equals(other))
       {
-        if (other is LanguageIdentity det && !ReferenceEquals(this, other))
+        if (other is LanguageIdentity identity && !ReferenceEquals(this, other))
         {
-          return Name == det.Name;
+          return Name == identity.Name;
         }
         return true;
       }
