@@ -202,10 +202,7 @@ namespace Rhino.Runtime.Code.Execution.Debugging
                 return Array.Empty<DebugExpressionResult<ExecVariable>>();
             }
 
-            DebugExpressionResult<ExecVariable>[] expanded =
-                Value.Expand().Select(variable => new DebugExpressionVariableResult(variable)).ToArray();
-
-            return expanded;
+            return Value.Expand().Select(variable => new DebugExpressionVariableResult(variable)).ToArray();
         }
     }
 }
