@@ -488,28 +488,24 @@ namespace RhinoCodePlatform.Projects
         GetCodes().OfType<Rhino3DCommand>()
                   .Where(c => c.CanExecute && c.Exposure == ProjectCodeExposure.Expose);
 
-      Rhino3DProject project =
-        new(Id, Settings, commands)
+      return new(Id, Settings, commands)
         {
           Host = Host,
           Identity = Identity,
           Libraries = Libraries,
           Resources = CreateRelativeResources()
         };
-      return project;
     }
 
     public virtual Rhino3DProject CreateGrasshopper1Project()
     {
-      Rhino3DProject project =
-        new(Id, Settings)
+      return new(Id, Settings)
         {
           Host = Host,
           Identity = Identity,
           Libraries = Libraries,
           Resources = CreateRelativeResources()
         };
-      return project;
     }
 
     public IEnumerable<Tuple<ILanguageLibrary, CompileReference>> GetLibraryReferences(Type pluginType, ContextProgressReporter reporter)
