@@ -378,7 +378,7 @@ namespace Rhino.Runtime.Code.Languages
       var location = CaretLocation.Code;
       int index = 1;
       char prev = '\0';
-      bool singleQuote2 = false;
+      bool doubleQuoted = false;
       foreach (var curr in text)
       {
         if (index == position)
@@ -396,21 +396,21 @@ namespace Rhino.Runtime.Code.Languages
               // A block closes only on three quotes of the same kind that opened it.
               case CaretLocation.CommentBlock:
                 location =
-                  Is3BlockQuotes(index - 1, text, curr) && curr == (singleQuote2 ? '\"' : '\'')
+                  Is3BlockQuotes(index - 1, text, curr) && curr == (doubleQuoted ? '\"' : '\'')
                   ? CaretLocation.Code : location;
                 break;
               case CaretLocation.StringLiteral:
                 // A quote of the other kind, or one escaped by a backslash, does not end the
                 // literal.
                 location =
-                  CaretLocation.StringLiteral == location && curr == (singleQuote2 ? '\"' : '\'') && prev != '\\'
+                  CaretLocation.StringLiteral == location && curr == (doubleQuoted ? '\"' : '\'') && prev != '\\'
                   ? CaretLocation.Code : location;
                 break;
               case CaretLocation.Code:
                 location =
                   Is3BlockQuotes(index - 1, text, curr)
                   ? CaretLocation.CommentBlock : CaretLocation.StringLiteral;
-                singleQuote2 = curr == '\"';
+                doubleQuoted = curr == '\"';
                 break;
             }
             break;
