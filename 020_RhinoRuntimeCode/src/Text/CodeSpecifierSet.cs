@@ -35,9 +35,9 @@ namespace Rhino.Runtime.Code.Text
             {
                 // Specify runs again for every call, and a null result never matches the type
                 // test, so it is skipped.
-                if (specifier.Specify(_code) is TResult tmpResult)
+                if (specifier.Specify(_code) is TResult specified)
                 {
-                    result = tmpResult;
+                    result = specified;
                     return true;
                 }
             }
