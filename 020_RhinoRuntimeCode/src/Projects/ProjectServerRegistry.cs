@@ -21,22 +21,22 @@ namespace Rhino.Runtime.Code.Projects
 
     #region Registration
 
-    public override void Register(IProjectServer storageSite)
+    public override void Register(IProjectServer server)
     {
       // Registering the same id again with the same type does nothing, and the first instance is
       // kept. A different type under the same id throws.
-      if(m_registry.TryGetValue(storageSite.Id, out IProjectServer? registeredSite))
+      if(m_registry.TryGetValue(server.Id, out IProjectServer? registeredServer))
       {
-        if(storageSite.GetType() != registeredSite.GetType())
+        if(server.GetType() != registeredServer.GetType())
         {
-          throw new AlreadyRegisteredException($"Project Server with id {storageSite.Id} is already registered");
+          throw new AlreadyRegisteredException($"Project Server with id {server.Id} is already registered");
         }
       }
       else
       {
-        m_registry[storageSite.Id] = storageSite;
-        RhinoCode.Logger.Info($"Project Server Registered: {storageSite.Id}");
-        OnRegistered(storageSite);
+        m_registry[server.Id] = server;
+        RhinoCode.Logger.Info($"Project Server Registered: {server.Id}");
+        OnRegistered(server);
       }
     }
 
