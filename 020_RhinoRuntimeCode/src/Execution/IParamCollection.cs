@@ -19,12 +19,12 @@ namespace Rhino.Runtime.Code.Execution
 		IEnumerable<Param> Parameters { get; }
 
 		void Add(string paramId, Type type);
-		void Add(IEnumerable<Param> paramIds);
+		void Add(IEnumerable<Param> items);
 
 		/// <summary>
 		/// Set replaces the whole collection, while Add appends.
 		/// </summary>
-		void Set(IEnumerable<Param> paramIds);
+		void Set(IEnumerable<Param> items);
 
 		bool Remove(string paramId);
 
