@@ -45,9 +45,9 @@ namespace Rhino.Runtime.Code
     /// </summary>
     async Task IFastLibrary.Expand(ILibraryPath path, CancellationToken token)
     {
-      if (path is TPath py)
+      if (path is TPath typedPath)
       {
-        await Expand(py, token);
+        await Expand(typedPath, token);
       }
       else
       {
@@ -61,9 +61,9 @@ namespace Rhino.Runtime.Code
     /// </summary>
     async Task IFastLibrary.Expand(ILibraryPath path, ILibraryFilter filter, CancellationToken token)
     {
-      if (path is TPath py)
+      if (path is TPath typedPath)
       {
-        await Expand(py, filter, token);
+        await Expand(typedPath, filter, token);
       }
       else
         throw new ArgumentTypeException(nameof(path), typeof(TPath));
@@ -75,9 +75,9 @@ namespace Rhino.Runtime.Code
     /// </summary>
     async Task IFastLibrary.Reduce(ILibraryPath path)
     {
-      if (path is TPath py)
+      if (path is TPath typedPath)
       {
-        await Reduce(py);
+        await Reduce(typedPath);
       }
       else
       {
