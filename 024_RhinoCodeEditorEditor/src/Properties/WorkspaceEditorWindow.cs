@@ -114,11 +114,11 @@ namespace RhinoCodeEditor.Editor.Properties
             var pt = (Eto.Drawing.Point)screen.WorkingArea.TopLeft + location;
             // Only the top-left corner is tested, so a window whose corner is on a screen is kept
             // even if most of it is off that screen.
-            var area = Screen.Screens.FirstOrDefault(s => s.WorkingArea.Contains(pt));
+            var containingScreen = Screen.Screens.FirstOrDefault(s => s.WorkingArea.Contains(pt));
 
-            if (area is not null)
+            if (containingScreen is not null)
             {
-                adjustedScreen = area;
+                adjustedScreen = containingScreen;
                 adjustedPoint = pt;
                 return true;
             }
