@@ -643,10 +643,10 @@ public abstract class Library<TShelf, TPath, TCode> : ILibrary, ILibrary<TShelf,
   {
     tpath = default;
     // Matching relies on the path's Equals; the first equal path is returned.
-    var code = GetPaths().FirstOrDefault(p => p.Equals(path));
-    if (code is not null)
+    var found = GetPaths().FirstOrDefault(p => p.Equals(path));
+    if (found is not null)
     {
-      tpath = code;
+      tpath = found;
       return true;
     }
     return false;
