@@ -74,12 +74,12 @@ namespace Rhino.Runtime.Code.Serialization.Json
     /// </summary>
     public override IReader GetReader(string name) => new JsonStreamReader(m_e.GetProperty(name), m_options);
 
-    public override bool TryGetElement(string name, out Element reader)
+    public override bool TryGetElement(string name, out Element element)
     {
-      reader = null;
-      if (m_e.TryGetProperty(name, out JsonElement element))
+      element = null;
+      if (m_e.TryGetProperty(name, out JsonElement property))
       {
-        reader = new JsonStreamElement(element,m_options);
+        element = new JsonStreamElement(property,m_options);
         return true;
       }
       return false;
