@@ -583,10 +583,10 @@ namespace Rhino.Runtime.Code.Serialization.Json
       WriteValue(array);
     }
 
-    public override void WriteElement(string key, Element reader)
+    public override void WriteElement(string key, Element element)
     {
       SafeWriteProperty(key);
-      WriteElementValue(reader);
+      WriteElementValue(element);
     }
   }
 }
