@@ -1204,11 +1204,11 @@ namespace Commands.Commands.ArrayCurveAdvanced
             {
                 // The copies are duplicates, so later edits do not touch the definition or the
                 // source geometry.
-                result.AddRange(instance_def.GetObjects().Select(obj => (Rhino.Geometry.GeometryBase)obj.Geometry.Duplicate()));
+                result.AddRange(instance_def.GetObjects().Select(obj => obj.Geometry.Duplicate()));
             }
             else if (geometries != null)
             {
-                result.AddRange(geometries.Select(g => (Rhino.Geometry.GeometryBase)g.Duplicate()));
+                result.AddRange(geometries.Select(g => g.Duplicate()));
             }
             return result;
         }
