@@ -125,7 +125,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
       // Width is still the 450 set in the constructor at this point. CreateUi runs before any
       // content exists.
-      var columnWidth = (int)Width;
+      var columnWidth = Width;
       // This is the minimum width of the label column shared by every section, so the right-hand
       // controls line up. Example: 450 / 3.8 = 118 px on Windows and 450 / 4.4 = 102 px on macOS.
       // The height of 0 leaves height unconstrained.
