@@ -762,7 +762,7 @@ namespace Commands.Commands.Audit3dmFile
                     // The zoom item sits at index 0 only before any dynamic items are inserted.
                     // The reference is captured now so its Enabled state can still be updated
                     // after later inserts move it down.
-                    var zoomItem = menu.Items.Count > 0 ? menu.Items[0] as MenuItem : null;
+                    var zoomItem = menu.Items.Count > 0 ? menu.Items[0] : null;
 
                     treeGridView.MouseDown += (sender, me) =>
                     {
@@ -786,7 +786,7 @@ namespace Commands.Commands.Audit3dmFile
 
                     menu.Opening += (s, e) =>
                     {
-                        var selectedItem = treeGridView.SelectedItem as ITreeGridItem;
+                        var selectedItem = treeGridView.SelectedItem;
                         var treeItem = selectedItem as TreeGridItem;
                         var id = selectedItem != null ? GetId(selectedItem) : Guid.Empty;
                         var entry = ViewModel?.FindAuditEntryById(id);
