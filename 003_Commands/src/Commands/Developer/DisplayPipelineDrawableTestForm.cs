@@ -240,10 +240,10 @@ namespace Commands.Commands.Developer
 						Rows =
 						{
 							new TableRow(new TableCell(etoSurface, true), new TableCell(rhinoSurface, true)) { ScaleHeight = true },
-							new TableRow((Label)etoStatus, (Label)rhinoStatus)
+							new TableRow(etoStatus, rhinoStatus)
 						}
 					}) { ScaleHeight = true },
-					(CheckBox)magenta
+					magenta
 				}
 			};
 		}
