@@ -1984,10 +1984,9 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
             if (inPlace)
             {
-                double width_along_travel_x_now = Math.Abs(m_travel_dir.X) * Math.Abs(sx)
+                return Math.Abs(m_travel_dir.X) * Math.Abs(sx)
                     + Math.Abs(m_travel_dir.Y) * Math.Abs(sy)
                     + Math.Abs(m_travel_dir.Z) * Math.Abs(sz);
-                return width_along_travel_x_now;
             }
 
             // Outside in-place modes the maximum footprint is measured along world X, that is the
@@ -2149,10 +2148,9 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
             if (inPlace)
             {
-                double width_along_travel_x_now = Math.Abs(m_travel_dir.X) * Math.Abs(sx)
+                return Math.Abs(m_travel_dir.X) * Math.Abs(sx)
                                                 + Math.Abs(m_travel_dir.Y) * Math.Abs(sy)
                                                 + Math.Abs(m_travel_dir.Z) * Math.Abs(sz);
-                return width_along_travel_x_now;
             }
 
             return Math.Abs(sx);
