@@ -219,10 +219,10 @@ namespace Commands.Commands.Developer
             ctx,    // data structure passed to function
             imp_domain,     // Lowerbounds and UpperBounds denoting constraints for parameter values
             out_t, // starting position
-            2.220446049250313e-16, // xWithin - first convergence criterion, must be > 0.
-            2.220446049250313e-16, // fWithin - second convergence criterion, must be >= 0.
+            RhinoMath.Epsilon, // xWithin - first convergence criterion, must be > 0.
+            RhinoMath.Epsilon, // fWithin - second convergence criterion, must be >= 0.
             1e-8, // as a third convergence criterion, an alternative to prerequisites 1 and 2
-            2.220446049250313e-16, // terminating criterion for the length of the gradient vector
+            RhinoMath.Epsilon, // terminating criterion for the length of the gradient vector
             100,    // Max iteration number
             out var sp, // returns: position where the function is at its minimum
             out var converged);  // true if the minimization converged
@@ -268,10 +268,10 @@ namespace Commands.Commands.Developer
             ctx,    // data structure passed to function
             imp_domain,     // Lowerbounds and UpperBounds denoting constraints for parameter values
             out_t, // starting position
-            2.220446049250313e-16, // xWithin - first convergence criterion, must be > 0.
-            2.220446049250313e-16, // fWithin - second convergence criterion, must be >= 0.
+            RhinoMath.Epsilon, // xWithin - first convergence criterion, must be > 0.
+            RhinoMath.Epsilon, // fWithin - second convergence criterion, must be >= 0.
             1e-8, // as a third convergence criterion, an alternative to prerequisites 1 and 2
-            2.220446049250313e-16, // terminating criterion for the length of the gradient vector
+            RhinoMath.Epsilon, // terminating criterion for the length of the gradient vector
             100,    // Max iteration number
             out var sp, // returns: position where the function is at its minimum
             out var converged);  // true if the minimization converged
