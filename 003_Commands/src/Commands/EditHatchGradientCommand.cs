@@ -332,7 +332,7 @@ namespace Commands.Commands
 
         // The upper bound equals int.MaxValue; the lower bound of 1.0 keeps the typed repeat
         // positive.
-        double max_repeat = 2147483647.0;
+        double max_repeat = int.MaxValue;
         var repeat_opt = new OptionDouble(repeat, 1.0, max_repeat);
 
         // Options not added this pass keep -1, which never equals a real option index, so they
