@@ -670,7 +670,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
         Text = Localization.LocalizeString(item_type_curvature, 2680),
       };
 
-      var lixt_item_type_wlinems = new ImageListItem
+      var lixt_item_type_world = new ImageListItem
       {
         Image = icon_look_up,
         Text = Localization.LocalizeString(item_type_world, 2681),
@@ -702,7 +702,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
       // The list order defines OrientationSelectedIndex: 0 Curvature, 1 World Z, 2 Object, 3
       // Origin, 4 Stairlike, 5 Between. Reordering the items changes what each saved index means.
-      var lii_item_types = new List<ImageListItem>(6) { lixt_item_type_curvature, lixt_item_type_wlinems, lixt_item_type_object, lixt_item_type_origin, lixt_item_type_stairlike, lixt_item_type_align_line };
+      var lii_item_types = new List<ImageListItem>(6) { lixt_item_type_curvature, lixt_item_type_world, lixt_item_type_object, lixt_item_type_origin, lixt_item_type_stairlike, lixt_item_type_align_line };
 
       var dd_direction_mesthod = new DropDown();
       dd_direction_mesthod.Items.AddRange(lii_item_types);
