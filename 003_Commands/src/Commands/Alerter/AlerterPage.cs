@@ -133,7 +133,7 @@ namespace Commands.Commands.Alerter
       var mainruncheckbox = new CheckBox { Text = LOC.STR("Run Rhino commands") };
       mainruncheckbox.CheckedBinding.BindDataContext<AlerterViewModel>(m => m.RunCommands);
 
-      var runlayout = new RhinoTableLayout(RhinoLayout.PaddingType.Indent, RhinoLayout.SpacingType.None)
+      return new RhinoTableLayout(RhinoLayout.PaddingType.Indent, RhinoLayout.SpacingType.None)
       {
         Rows =
           {
@@ -149,13 +149,12 @@ namespace Commands.Commands.Alerter
             }
           }
       };
-      return runlayout;
     }
 
     private TableLayout AlerterPageContents()
     {
       // Row order here is the order the sections appear on the page.
-      var layout = new RhinoTableLayout(RhinoLayout.PaddingType.IndentLeft, RhinoLayout.SpacingType.None)
+      return new RhinoTableLayout(RhinoLayout.PaddingType.IndentLeft, RhinoLayout.SpacingType.None)
         {
           Rows =
             {
@@ -165,8 +164,6 @@ namespace Commands.Commands.Alerter
               CommandsToRun()
             }
         };
-
-      return layout;
     }
 
     private AlerterPage(OptionsPageHost host)
