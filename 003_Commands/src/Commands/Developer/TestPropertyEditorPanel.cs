@@ -93,7 +93,7 @@ namespace Commands.Commands.Developer
     /// </summary>
     private TableLayout ControlAndButton(Control control, string buttonText)
     {
-      var landc = new TableLayout()
+      return new TableLayout()
       {
         Padding = 0,
         Spacing = new Size(8, 0),
@@ -102,7 +102,6 @@ namespace Commands.Commands.Developer
           new TableRow(new TableCell(control, true), new TableCell(new Button {Text = buttonText, Width = 22 }))
         },
       };
-      return landc;
     }
   }
 }
