@@ -187,11 +187,10 @@ namespace Commands.Commands
 
             TextBox NewTextBox(FieldDef def)
             {
-                var text = new TextBox
+                return new TextBox
                 {
                     DataContext = def
                 };
-                return text;
             }
         }
     }
