@@ -13,11 +13,11 @@ namespace Commands.Commands.Developer
 
         protected override Result RunCommand(RhinoDoc doc, RunMode mode)
         {
-            // The returned result is ignored; cancelling leaves stat null, which is caught below.
-            ObjRef stat; var rc = RhinoGet.GetOneObject("Select a mesh", true, ObjectType.Mesh, out stat);
-            if(stat == null) return Result.Failure;
+            // The returned result is ignored; cancelling leaves objRef null, which is caught below.
+            ObjRef objRef; var rc = RhinoGet.GetOneObject("Select a mesh", true, ObjectType.Mesh, out objRef);
+            if(objRef == null) return Result.Failure;
 
-            Mesh mymesh = stat.Mesh();
+            Mesh mymesh = objRef.Mesh();
             if (mymesh == null)
             {
                 return Result.Failure;
