@@ -57,7 +57,7 @@ namespace Commands.Commands.Developer
 
          if (null != clippingPlaneObject)
          {
-            var xx = clippingPlaneObject.ClippingPlaneGeometry.DimensionStyleId;
+            var oldDimensionStyleId = clippingPlaneObject.ClippingPlaneGeometry.DimensionStyleId;
 
             RhinoApp.WriteLine("The current dimstyle id is {0}", clippingPlaneObject.ClippingPlaneGeometry.DimensionStyleId);
 
