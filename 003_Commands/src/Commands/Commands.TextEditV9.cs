@@ -50,12 +50,12 @@ namespace Commands.Commands
       var panel = new TextV9Panel(true, false, false);
       panel.SetDataContext(vm);
 
-      bool RunningOnMacKey = Rhino.Runtime.HostUtils.RunningOnOSX;
+      bool runningOnMac = Rhino.Runtime.HostUtils.RunningOnOSX;
       int dialogHeightMacPadded = 45;
       var win = new CommandDialog
       {
         Title = Rhino.UI.Localization.LocalizeString("Edit Text", 81),
-        MinimumSize = RunningOnMacKey ? new Eto.Drawing.Size(397, 519 + dialogHeightMacPadded) : new Eto.Drawing.Size(327, 449 + dialogHeightMacPadded),
+        MinimumSize = runningOnMac ? new Eto.Drawing.Size(397, 519 + dialogHeightMacPadded) : new Eto.Drawing.Size(327, 449 + dialogHeightMacPadded),
         Resizable = true,
         Content = panel,
         FocusDefaultButtonOnLoad = false
