@@ -23,12 +23,12 @@ namespace Commands.Commands.Developer
                 return rc;
 
             int layerIndex = doc.Layers.CurrentLayerIndex;
-            ObjRef[] fireCalc = null;
+            ObjRef[] objRefs = null;
             if ( byLayer )
             {
                 // Clipping planes are left out of the pick, so a plane cannot be set to clip
                 // itself.
-                rc = RhinoGet.GetMultipleObjects("Select objects", false, ObjectType.AnyObject & ~ObjectType.ClipPlane, out fireCalc);
+                rc = RhinoGet.GetMultipleObjects("Select objects", false, ObjectType.AnyObject & ~ObjectType.ClipPlane, out objRefs);
                 if (rc != Result.Success)
                     return rc;
             }
@@ -71,10 +71,10 @@ namespace Commands.Commands.Developer
                 if (byLayer)
                 {
                     // Guards against an empty pick in object mode.
-                    if (fireCalc == null || fireCalc.Length<1)
+                    if (objRefs == null || objRefs.Length<1)
                         return Result.Failure;
 
-                    foreach(var or in fireCalc)
+                    foreach(var or in objRefs)
                     {
                         var rhObj = or.Object();
                         if (null != rhObj)
