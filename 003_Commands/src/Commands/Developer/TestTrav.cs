@@ -72,11 +72,11 @@ namespace Commands.Commands.Developer
         // N-gons with fewer than five boundary vertices get no dot.
         if (ngon.BoundaryVertexCount >= 5)
         {
-          foreach (var ngonId in ngon.BoundaryVertexIndexList())
+          foreach (var vertexIndex in ngon.BoundaryVertexIndexList())
           {
             // Vertices are summed and divided by their count, giving an average;
             // (0,0,0),(2,0,0),(2,2,0),(0,2,0),(1,3,0) gives (1,1.4,0).
-            centerPoint+= (Point3d)(targetMesh.Vertices[(int) ngonId]);
+            centerPoint+= (Point3d)(targetMesh.Vertices[(int) vertexIndex]);
           }
 
           centerPoint /= ngon.BoundaryVertexIndexList().Length;
