@@ -31,20 +31,20 @@ namespace Commands.Commands
     /// </summary>
     protected override Result RunCommand(RhinoDoc doc, RunMode mode)
     {
-      const Rhino.DocObjects.ObjectType selected_objects_to_deselect_in_doc = Rhino.DocObjects.ObjectType.MeshFace;
+      const Rhino.DocObjects.ObjectType object_type_kept_selected = Rhino.DocObjects.ObjectType.MeshFace;
       var settings = new ObjectEnumeratorSettings()
       {
         SelectedObjectsFilter = true,
         ObjectTypeFilter = Rhino.DocObjects.ObjectType.AnyObject
       };
       var selectedobjects = doc.Objects.GetObjectList(settings).ToList();
-      var selecteobject_ids = new List<RhinoObject>(selectedobjects.Count);
+      var selected_objects_to_restore = new List<RhinoObject>(selectedobjects.Count);
       foreach (var selobj in selectedobjects)
       {
-        selecteobject_ids.Add(selobj);
+        selected_objects_to_restore.Add(selobj);
         // Mesh face subobject selections stay selected as input, while whole objects are
         // deselected so they don't disturb the picking.
-        if (selected_objects_to_deselect_in_doc != selobj.ObjectType)
+        if (object_type_kept_selected != selobj.ObjectType)
           doc.Objects.Select(selobj.Id, false);
       }
 
@@ -79,7 +79,7 @@ namespace Commands.Commands
       {
         // The selection from before the command is restored before the results are added to it.
         doc.Objects.UnselectAll();
-        foreach (var item in selecteobject_ids)
+        foreach (var item in selected_objects_to_restore)
           item.Select(true);
 
         rc = model.SelectResultsInDoc();
