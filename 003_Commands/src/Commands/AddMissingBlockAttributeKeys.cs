@@ -82,7 +82,7 @@ namespace Commands.Commands
             }
             // The running total is copied so that success for this instance can be told by
             // comparing against the incoming value.
-            var wasFieldsAdded = fieldsAdded;
+            var runningFieldsAdded = fieldsAdded;
             var id = instance.Id;
 
             foreach (var f in TextFields.GetInstanceAttributeFields(instance.InstanceDefinition))
@@ -115,12 +115,12 @@ namespace Commands.Commands
                     instance = null;
                     if (success)
                     {
-                        ++wasFieldsAdded;
+                        ++runningFieldsAdded;
                     }
                 }
             }
-            var r = wasFieldsAdded > fieldsAdded;
-            fieldsAdded = wasFieldsAdded;
+            var r = runningFieldsAdded > fieldsAdded;
+            fieldsAdded = runningFieldsAdded;
             return r;
         }
 
