@@ -41,8 +41,8 @@ namespace Commands.Commands.Developer
             if (tex != null)
             {
               var my_mode = tex.ProjectionMode;
-              bool y1 = tex.WcsProjected;
-              bool y2 = tex.WcsBoxProjected;
+              bool wcsProjected = tex.WcsProjected;
+              bool wcsBoxProjected = tex.WcsBoxProjected;
               RhinoApp.WriteLine("Projection mode is " + my_mode.ToString());
             }
           }
