@@ -75,7 +75,7 @@ namespace Commands.Commands.Developer
         render_mat.SetChildSlotAmount("bitmap-texture", 100.0, RenderContent.ChangeContexts.Program);
         render_mat.GetTextureFromUsage(RenderMaterial.StandardChildSlots.PbrSubsurface);
         render_mat.DocumentAssoc = doc;
-        var q2 = render_mat.RenderHash;
+        var hashBefore = render_mat.RenderHash;
         doc.RenderMaterials.Add(render_mat);
 
         // Projection and repeat are grouped in one change block, so listeners see a single update.
@@ -84,7 +84,7 @@ namespace Commands.Commands.Developer
         tex.SetRepeat(new Vector3d(1, 1, 0), RenderContent.ChangeContexts.Program);
         tex.EndChange();
 
-        var q = render_mat.RenderHash;
+        var hashAfter = render_mat.RenderHash;
 
         var obj = objref.Object();
         obj.RenderMaterial = render_mat;
