@@ -917,7 +917,7 @@ namespace Commands.Commands
             int source_face_count = mesh_source_copy.Faces.TriangleCount + 2 * mesh_source_copy.Faces.QuadCount;
             // Targets are counted in triangles, so halving gives quads. 100 triangles at 50
             // percent gives a target of 25 quads, and the target is never below 1.
-            int grid_quad_target = (int)Math.Max(1, PercentMultiply(100.0 - reducePercent, source_face_count) / 2);
+            int grid_quad_target = Math.Max(1, PercentMultiply(100.0 - reducePercent, source_face_count) / 2);
             if (TryReduceQuadGrid(mesh_reduced, grid_quad_target, locked_components_list, out Mesh grid_result))
             { 
               meshList.Add(grid_result);
@@ -952,7 +952,7 @@ namespace Commands.Commands
           int desired_poly_count = PercentMultiply(100.0 - reducePercent, current_face_count);
 
           // Mesh won't convert to be reduced if the target count is zero, clamp it to a minimum value of 1
-          desired_poly_count = (int)Math.Max(1, desired_poly_count);
+          desired_poly_count = Math.Max(1, desired_poly_count);
 
           // Progress reporting for the async portable API
           object_progress_reporter.CurrentObjectIndex = i;
