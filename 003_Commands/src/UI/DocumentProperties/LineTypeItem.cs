@@ -119,7 +119,7 @@ namespace Commands.UI.DocumentProperties
 
       int margin = Convert.ToInt16(4f * pixel_tile, CultureInfo.InvariantCulture);
       int min_gap = Convert.ToInt16(1f * pixel_tile, CultureInfo.InvariantCulture);
-      int max_x = Convert.ToInt16((float)(((float)clip.Width) - margin), CultureInfo.InvariantCulture);
+      int max_x = Convert.ToInt16(clip.Width - margin, CultureInfo.InvariantCulture);
       double ratio = ((float)g.PixelsPerPoint) * 6f;
       int y = (int)(clip.Height) / 2;
       int cnt;
@@ -131,7 +131,7 @@ namespace Commands.UI.DocumentProperties
       List<string> reslist = res.Split(',').ToList();
 
       int resCount = reslist.Count;
-      int x = Convert.ToInt16((float)(clip.X + margin), CultureInfo.InvariantCulture);
+      int x = Convert.ToInt16(clip.X + margin, CultureInfo.InvariantCulture);
       // A pattern with no comma, including an empty one, has at most one entry and is drawn as a
       // solid line.
       if (resCount <= 1)
