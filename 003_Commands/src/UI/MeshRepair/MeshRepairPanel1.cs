@@ -77,7 +77,7 @@ namespace Commands.UI.MeshRepair
       {
         Content = new TableLayout
         {
-          Spacing = (Size)SpacingSize,
+          Spacing = SpacingSize,
           Rows =
         {
           new TableRow(m_text_area) { ScaleHeight = true },
@@ -126,7 +126,7 @@ namespace Commands.UI.MeshRepair
 
         Content = new TableLayout
         {
-          Spacing = (Size)SpacingSize,
+          Spacing = SpacingSize,
           Rows =
         {
           new TableRow(m_text_area) { ScaleHeight = true },
