@@ -139,7 +139,7 @@ namespace Commands.UI
       var tabControl = sender as TabControl;
       if (tabControl == null) return;
 
-      switch (((TabPage)tabControl.SelectedPage).Content)
+      switch (tabControl.SelectedPage.Content)
       {
         case OnlineLayout ol:
           ol.SearchTerm = m_pmvm.SearchTerm; // Update the search text in the online tab to retain the search term.
@@ -152,7 +152,7 @@ namespace Commands.UI
           break;
       }
       // Selecting all the text lets the user type a new query without clearing the old one first.
-      if (((TabPage)tabControl.SelectedPage).Content is BaseLayout {} content) content.SelectText();
+      if (tabControl.SelectedPage.Content is BaseLayout {} content) content.SelectText();
     }
 
     public string ErrorMessage
