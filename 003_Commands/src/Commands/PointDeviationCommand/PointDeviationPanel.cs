@@ -354,7 +354,7 @@ namespace Commands.Commands.PointDeviationCommand
     {
       // The value sits in a nested table with a trailing null cell so it stays left-aligned beside
       // its caption. ScaleHeight is false so rows do not stretch.
-      var row = new TableRow(
+      return new TableRow(
         RhinoLayout.NewLabel(labelText),
         new TableLayout(
           new TableRow(
@@ -364,7 +364,6 @@ namespace Commands.Commands.PointDeviationCommand
         )
       )
       { ScaleHeight = false };
-      return row;
     }
 
     private TableLayout Statistics()

@@ -1245,7 +1245,7 @@ namespace Commands.Commands.PointDeviationCommand
     }
     public string FormatResults()
     {
-      var results = string.Empty +
+      return string.Empty +
         Localization.LocalizeString("Point test statistics:\n\n", 212) +
         string.Format(Localization.LocalizeString("Total points: {0}\n", 213), InputPoints.Count) +
         string.Format(Localization.LocalizeString("Evaluated points: {0}\n", 214), PointCount) +
@@ -1254,7 +1254,6 @@ namespace Commands.Commands.PointDeviationCommand
         string.Format(Localization.LocalizeString("Standard deviation: {0}\n", 217), DoubleToString(StandardDeviation)) +
         string.Format(Localization.LocalizeString("Maximum distance: {0}\n", 218), DoubleToString(MaxDistance)) +
         string.Format(Localization.LocalizeString("Minimum distance: {0}\n", 3199), DoubleToString(MinDistance));
-      return results;
     }
     public void PrintResults()
     {
