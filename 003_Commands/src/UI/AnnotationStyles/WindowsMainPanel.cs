@@ -64,14 +64,13 @@ namespace Commands.UI.AnnotationStyles
       };
       layoutSpaceCheckBox.BindDataContext(c => c.Checked, (StylesViewModel m) => m.LayoutSpaceAnnotationScalingEnabled);
 
-      var layout = new StackLayout
+      return new StackLayout
       {
         Padding = new Padding(StandardLayout.Padding.Left, 0, 0, 0),
         Spacing = StandardLayout.Spacing.Width,
         Orientation = Eto.Forms.Orientation.Vertical,
         Items = { modelSpaceCheckBox, layoutSpaceCheckBox }
       };
-      return layout;
     }
   }
 }
