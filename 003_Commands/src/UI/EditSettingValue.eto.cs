@@ -57,7 +57,7 @@ namespace Commands.UI
         customEditorContent.DataContext = newSettingValue;
       }
 
-      TableLayout layout =new TableLayout()
+      return new TableLayout()
       {
         Spacing = new Size(5, 5),
         Rows =
@@ -78,7 +78,6 @@ namespace Commands.UI
           null // add some space below default button
         }
       };
-      return layout;
     }
 
     void MakeIntControl(NumericUpDownWithUnitParsing ctl)
@@ -390,7 +389,7 @@ namespace Commands.UI
         }
       };
       grid.BindDataContext(c => c.DataStore, (SettingValueViewModel m) => m.StringDictionary);
-      var layout =
+      return
         new StackLayout
         {
           Spacing = 5,
@@ -400,7 +399,6 @@ namespace Commands.UI
             new StackLayoutItem(grid, HorizontalAlignment.Stretch, true)
           }
         };
-      return layout;
     }
 
     class MyCellEventArgs : CellEventArgs
