@@ -495,7 +495,7 @@ namespace Commands.UI
             var command_icon = RhinoIcons.TryGet(ResourceIds.CommandsPng);
             var type_icon = RhinoIcons.TryGet(ResourceIds.FolderopenPng);
 
-            var layout = new StackLayout
+            return new StackLayout
             {
                 Orientation = Orientation.Horizontal,
                 HorizontalContentAlignment = HorizontalAlignment.Stretch,
@@ -545,7 +545,6 @@ namespace Commands.UI
                     }
                 }
             };
-            return layout;
         }
 
         StackLayout PropertiesTechnicalInfo(ref PluginInformation plug)
@@ -572,7 +571,7 @@ namespace Commands.UI
 
             var menu_open_containing_folder_text = Localization.LocalizeString("Open containing folder", 1384);
 
-            var layout = new StackLayout
+            return new StackLayout
             {
                 Padding = new Padding(0, 10),
                 Orientation = Orientation.Vertical,
@@ -599,7 +598,6 @@ namespace Commands.UI
                     }
                 }
             };
-            return layout;
         }
 
         ICommand EmailLinkBtn { get; set; }
