@@ -28,7 +28,7 @@ namespace Commands.ViewModels
     {
       // Index 0 is always the "Custom" entry with zero size; the view model treats index 0 and a
       // zero size as "no standard page", so it must stay first.
-      List<StandardPage> rc = new List<StandardPage>
+      return new List<StandardPage>
       {
         new StandardPage(Localization.LocalizeString("Custom", 1613), 0, 0, UnitSystem.Millimeters),
         new StandardPage(Localization.LocalizeString("A0 (841mm x 1189mm)", 1597), 841, 1189, UnitSystem.Millimeters),
@@ -47,7 +47,6 @@ namespace Commands.ViewModels
         new StandardPage(Localization.LocalizeString("Arch E (36\" x 48\")", 1610), 36, 48, UnitSystem.Inches),
         new StandardPage(Localization.LocalizeString("Arch E1 (30\" x 42\")", 1611), 30, 42, UnitSystem.Inches)
       };
-      return rc;
     }
 
     /// <summary>
