@@ -470,11 +470,11 @@ namespace Commands.UI
 
           var download_button = new Button { Text = Localization.LocalizeString("Install", 2178) };
           download_button.BindDataContext(c => c.Enabled, (PackageInformation m) => m.CanInstall);
-          download_button.Click += cmc;
+          download_button.Click += Install_Click;
 
           var remove_button = new Button { Text = Localization.LocalizeString("Uninstall", 724) };
           remove_button.BindDataContext(c => c.Enabled, (PackageInformation m) => m.IsInstalled);
-          remove_button.Click += cmd;
+          remove_button.Click += Uninstall_Click;
 
           TableRow row_downloads = null;
           if (type == SidePanelType.Online)
@@ -581,7 +581,7 @@ namespace Commands.UI
       /// works while the panel sits inside a side panel inside a layout whose context is the
       /// PackageManagerViewModel.
       /// </summary>
-      void cmc(object sender, EventArgs e)
+      void Install_Click(object sender, EventArgs e)
       {
         if (!(sender is Button button && button.DataContext is PackageInformation pi))
           return;
@@ -597,7 +597,7 @@ namespace Commands.UI
       /// <summary>
       /// Uninstall handler; it finds the view model the same way as the install handler.
       /// </summary>
-      void cmd(object sender, EventArgs e)
+      void Uninstall_Click(object sender, EventArgs e)
       {
         if (!(sender is Button button && button.DataContext is PackageInformation pi))
           return;
