@@ -80,10 +80,10 @@ namespace Commands.UI
 
             Plane textPlane;
 
-            var decrepitPlane = new Plane(e.Viewport.ConstructionPlane());
-            decrepitPlane.Origin = e.Point;
+            var cursorPlane = new Plane(e.Viewport.ConstructionPlane());
+            cursorPlane.Origin = e.Point;
 
-            textPlane = decrepitPlane;
+            textPlane = cursorPlane;
 
             Transform toXY;
 
