@@ -667,7 +667,7 @@ namespace Commands.Commands.GlobalEdgeContinuity
         // at 50 pixels per unit it is 2/50 = 0.04 units. If the scale is unavailable, it falls
         // back to one thousandth of the ray length. Without it, a dot lying on the surface it
         // labels would be hidden by that same surface.
-        double sensedModel = vp.GetWorldToScreenScale(pt, out double pixelsPerUnit) && pixelsPerUnit > 0
+        double occlusionTolerance = vp.GetWorldToScreenScale(pt, out double pixelsPerUnit) && pixelsPerUnit > 0
           ? 2.0 / pixelsPerUnit
           : maxT * 1e-3;
 
@@ -683,7 +683,7 @@ namespace Commands.Commands.GlobalEdgeContinuity
         }
         // The dot counts as hidden only when a mesh is hit clearly in front of it. A hit within
         // the tolerance of the dot itself does not hide it.
-        dot.Occluded = nearest < (maxT - sensedModel);
+        dot.Occluded = nearest < (maxT - occlusionTolerance);
       }
     }
 
