@@ -130,10 +130,10 @@ namespace Commands.Commands.GlobalEdgeContinuity
 
                 Model.Doc.Views.Redraw();
             }
-            catch (Exception mouseDownRasterizationException)
+            catch (Exception mouseDownException)
             {
                 if (System.Diagnostics.Debugger.IsAttached && Rhino.RhinoApp.IsLoggedInAsTelteRaUser)
-                    Rhino.RhinoApp.WriteLine(mouseDownRasterizationException.Message);
+                    Rhino.RhinoApp.WriteLine(mouseDownException.Message);
             }
         }
     }
