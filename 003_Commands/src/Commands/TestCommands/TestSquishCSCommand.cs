@@ -32,7 +32,7 @@ namespace Commands.Commands.TestCommands
       // Each toggle starts from its stored setting and falls back to the SquishParameters default.
       // All six settings are written back at the end, so a run that is cancelled part way saves
       // nothing.
-      OptionToggle squash = new OptionToggle(Settings.GetBool("SplitSeams", !parameters.PreserveTopology), "No", "Yes");
+      OptionToggle splitSeams = new OptionToggle(Settings.GetBool("SplitSeams", !parameters.PreserveTopology), "No", "Yes");
       OptionToggle boundary = new OptionToggle(Settings.GetBool("PreserveBoundary", false), "No", "Yes");
       OptionToggle material = new OptionToggle(Settings.GetBool("Material", parameters.Algorithm == SquishFlatteningAlgorithm.MaterialModel), "Floppy", "Rigid");
       OptionToggle outside = new OptionToggle(Settings.GetBool("Outside", false), "Up", "Down");
@@ -66,7 +66,7 @@ namespace Commands.Commands.TestCommands
 
         if (mode == Rhino.Commands.RunMode.Interactive)
         {
-          getObject.AddOptionToggle("SplitSeams", ref squash);
+          getObject.AddOptionToggle("SplitSeams", ref splitSeams);
           getObject.AddOptionToggle("PreserveBoundary", ref boundary);
           opListIndex = getObject.AddOptionList("Deformation", listValues, DeformationListIndex);
           getObject.AddOptionToggle("Material", ref material);
@@ -144,7 +144,7 @@ namespace Commands.Commands.TestCommands
 
         if (mode == Rhino.Commands.RunMode.Interactive)
         {
-          getObject.AddOptionToggle("SplitSeams", ref squash);
+          getObject.AddOptionToggle("SplitSeams", ref splitSeams);
           getObject.AddOptionToggle("PreserveBoundary", ref boundary);
           opListIndex = getObject.AddOptionList("Deformation", listValues, DeformationListIndex);
           getObject.AddOptionToggle("Material", ref material);
@@ -241,7 +241,7 @@ namespace Commands.Commands.TestCommands
         GetOption go = new GetOption();
         go.SetCommandPrompt("Squishing options");
 
-        go.AddOptionToggle("SplitSeams", ref squash);
+        go.AddOptionToggle("SplitSeams", ref splitSeams);
         go.AddOptionToggle("PreserveBoundary", ref boundary);
         opListIndex = go.AddOptionList("Deformation", listValues, DeformationListIndex);
         go.AddOptionToggle("Material", ref material);
@@ -286,7 +286,7 @@ namespace Commands.Commands.TestCommands
 
       // SplitSeams is the inverse of PreserveTopology. "Rigid" selects the material model and
       // "Floppy" selects the affine Jacobian.
-      parameters.PreserveTopology = !squash.CurrentValue;
+      parameters.PreserveTopology = !splitSeams.CurrentValue;
       parameters.Algorithm = material.CurrentValue ? SquishFlatteningAlgorithm.MaterialModel : SquishFlatteningAlgorithm.AffineJacobian;
 
       // Custom coefficients default to 1.0. They are used only for preset indices 5-7, and an
