@@ -151,10 +151,10 @@ namespace Commands.Commands.TestCommands
             go.SetCommandPrompt("Hatch pattern name");
             go.SetDefaultString(name);
             // Any result other than Cancel or String keeps the default name.
-            GetResult gomat = go.GetLiteralString();
-            if (gomat == GetResult.Cancel)
+            GetResult nameResult = go.GetLiteralString();
+            if (nameResult == GetResult.Cancel)
                 return Result.Cancel;
-            else if (gomat == GetResult.String)
+            else if (nameResult == GetResult.String)
                 name = go.StringResult();
 
             var exiting_pattern = doc.HatchPatterns.FindName(name);
