@@ -474,10 +474,10 @@ namespace Commands.UI.DocumentProperties
         ScaleHeight = true
       });
 
-      var panel2 = new Panel { Content = table };
+      var tablePanel = new Panel { Content = table };
       m_splitter = new Splitter();
       m_splitter.Orientation = Orientation.Vertical;
-      m_splitter.Panel1 = panel2;
+      m_splitter.Panel1 = tablePanel;
       // The splitter position is restored from app settings (170 by default) and saved in OnApply.
       m_splitter.Panel1.Height = RhinoAppSettings.GetInteger("OptionsLinetypeSplitter", 170);
       m_splitter.Panel2 = panel;
