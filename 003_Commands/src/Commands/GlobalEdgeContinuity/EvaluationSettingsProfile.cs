@@ -12,7 +12,7 @@ using System.Reflection;
 using System.Runtime.CompilerServices;
 using static Rhino.PersistentSettings;
 using Color = System.Drawing.Color;
-using Etoc = Eto.Drawing.Color;
+using EtoColor = Eto.Drawing.Color;
 
 
 namespace Commands.Commands.GlobalEdgeContinuity
@@ -94,13 +94,13 @@ namespace Commands.Commands.GlobalEdgeContinuity
         [Newtonsoft.Json.JsonPropertyAttribute]
         internal int WireThickness { get; set; } = 3;        // pixels
         [Newtonsoft.Json.JsonPropertyAttribute]
-        internal Etoc G0Color { get; set; } = Etoc.FromArgb(190, 190, 190, 255);
+        internal EtoColor G0Color { get; set; } = EtoColor.FromArgb(190, 190, 190, 255);
         [Newtonsoft.Json.JsonPropertyAttribute]
-        internal Etoc G1Color { get; set; } = Etoc.FromArgb(127, 127, 255, 255);
+        internal EtoColor G1Color { get; set; } = EtoColor.FromArgb(127, 127, 255, 255);
         [Newtonsoft.Json.JsonPropertyAttribute]
-        internal Etoc G2Color { get; set; } = Eto.Drawing.Colors.White;      // White
+        internal EtoColor G2Color { get; set; } = Eto.Drawing.Colors.White;      // White
         [Newtonsoft.Json.JsonPropertyAttribute]
-        internal Etoc FailColor { get; set; } = Eto.Drawing.Colors.Red;        // Red
+        internal EtoColor FailColor { get; set; } = Eto.Drawing.Colors.Red;        // Red
 
         public static EvaluationSettingsProfile Default => new EvaluationSettingsProfile { Name = "Default" };
 
