@@ -83,8 +83,8 @@ using Rhino.Geometry;
       RhinoApp.WriteLine("Brep.CreateBooleanDifference, same inputs:");
 
       // The older call returns a bare array, or null, with no link from output to input.
-      Brep[] doldrums = Brep.CreateBooleanDifference(first, cutters, tol);
-      RhinoApp.WriteLine($"  {(doldrums == null ? "null" : $"{doldrums.Length} Breps")} - " +
+      Brep[] legacyResults = Brep.CreateBooleanDifference(first, cutters, tol);
+      RhinoApp.WriteLine($"  {(legacyResults == null ? "null" : $"{legacyResults.Length} Breps")} - " +
         "and no way to say which input each came from, or whether 'Swallowed' was consumed or simply missing.");
 
       // --- Add the survivors with their inputs' names and colours ------------
