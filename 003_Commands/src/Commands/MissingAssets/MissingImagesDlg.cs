@@ -1235,7 +1235,7 @@ namespace Commands.Commands.MissingAssets
 
       if (!string.IsNullOrEmpty(resource))
       {
-        m_icon.Image = DrawingUtilities.IconFromResource("Rhino.UI.Resources." + resource, new System.Drawing.Size(24, 24),
+        m_icon.Image = DrawingUtilities.IconFromResource("Rhino.UI.Resources." + resource, new System.Drawing.Size(IconSize, IconSize),
           typeof(Rhino.Resources.Assets.Rhino.Eto.Icons).Assembly).ToEto(false);
       }
       else
