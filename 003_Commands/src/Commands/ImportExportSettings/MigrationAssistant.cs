@@ -219,8 +219,8 @@ namespace Commands.Commands.ImportExportSettings
             row.Items.Add(null);
             for (int i = 0; i < things.Count; i++)
             {
-                var thing = getItem(things[i]);
-                row.Items.Add(thing);
+                var itemLayout = getItem(things[i]);
+                row.Items.Add(itemLayout);
             }
             row.Items.Add(null);
             container.Content = row;
