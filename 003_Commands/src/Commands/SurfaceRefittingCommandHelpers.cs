@@ -363,9 +363,9 @@ namespace Commands.Commands
 
           else if (i == occDegreeOptIndex)
           {
-            if (Convert.ToInt32(occDegreeOpt.CurrentValue) >= nDegree)
+            if (occDegreeOpt.CurrentValue >= nDegree)
             {
-              blending_degree = Convert.ToInt32(occDegreeOpt.CurrentValue);
+              blending_degree = occDegreeOpt.CurrentValue;
             }
 
             // The current knots are pushed onto the undo stack of the degree being left.
@@ -388,7 +388,7 @@ namespace Commands.Commands
             {
               // A new degree starts with no added knots and an empty undo stack.
               useThisList = new List<List<double>>();
-              blending_degree = Convert.ToInt32(occDegreeOpt.CurrentValue);
+              blending_degree = occDegreeOpt.CurrentValue;
               dToListList.Add(blending_degree, useThisList);
               ts.Clear();
               FitTrim(doc, brepFace, brepEdge, isTransposed, blending_degree, ts, bSections, surfaceConduit, ref maxDev, ref srfDev);
@@ -2123,9 +2123,9 @@ namespace Commands.Commands
 
           else if (i == occDegreeOptIndex)
           {
-            if (Convert.ToInt32(occDegreeOpt.CurrentValue) >= nDegree)
+            if (occDegreeOpt.CurrentValue >= nDegree)
             {
-              blending_degree = Convert.ToInt32(occDegreeOpt.CurrentValue);
+              blending_degree = occDegreeOpt.CurrentValue;
             }
 
             useThisList.Add(new List<double>(ts));
@@ -2149,7 +2149,7 @@ namespace Commands.Commands
             else
             {
               useThisList = new List<List<double>>();
-              blending_degree = Convert.ToInt32(occDegreeOpt.CurrentValue);
+              blending_degree = occDegreeOpt.CurrentValue;
               dToListList.Add(blending_degree, useThisList);
               ts.Clear();
               projDir = bUsePullFit ? Vector3d.Zero : camDir;
@@ -2846,9 +2846,9 @@ namespace Commands.Commands
 
         else if (i == occDegreeOptIndex)
         {
-          if (Convert.ToInt32(occDegreeOpt.CurrentValue) >= nDegree)
+          if (occDegreeOpt.CurrentValue >= nDegree)
           {
-            blending_degree = Convert.ToInt32(occDegreeOpt.CurrentValue);
+            blending_degree = occDegreeOpt.CurrentValue;
           }
 
           useThisList.Add(new List<double>(ts));
@@ -2872,7 +2872,7 @@ namespace Commands.Commands
           else
           {
             useThisList = new List<List<double>>();
-            blending_degree = Convert.ToInt32(occDegreeOpt.CurrentValue);
+            blending_degree = occDegreeOpt.CurrentValue;
             dToListList.Add(blending_degree, useThisList);
             ts.Clear();
             projDir = bUsePullFit ? Vector3d.Zero : camDir;
