@@ -892,9 +892,9 @@ namespace Commands.Commands.TestCommands
       double maxRel,
       bool hasKink)
     {
-      List<Point3d> source = new List<Point3d>() { new Point3d(0.0, 0.0, 0.0), new Point3d(1.0, 0.0, 0.0), new Point3d(2.0, 0.0, 0.0) };
+      List<Point3d> points = new List<Point3d>() { new Point3d(0.0, 0.0, 0.0), new Point3d(1.0, 0.0, 0.0), new Point3d(2.0, 0.0, 0.0) };
       List<Vector3d> normals = new List<Vector3d>() { Vector3d.ZAxis, Vector3d.ZAxis, Vector3d.ZAxis };
-      return EdgeEvaluation.Create(source[1], null, null, null, null, source, new List<double>() { 0.0, 0.0, maxDist }, new List<double>() { 0.0, 0.0, maxAngle }, new List<double>() { 0.0, 0.0, maxRel }, normals, hasKink);
+      return EdgeEvaluation.Create(points[1], null, null, null, null, points, new List<double>() { 0.0, 0.0, maxDist }, new List<double>() { 0.0, 0.0, maxAngle }, new List<double>() { 0.0, 0.0, maxRel }, normals, hasKink);
     }
 
     /// <summary>
