@@ -431,30 +431,30 @@ Namespace Grasshopper.Kernel.Data
         msg = "A Range must be defined by two integers: [A-B]"
         Return Nothing
       End If
-      Dim stuff() As String = New String() {seg.Substring(0, cut), seg.Substring(cut + 1)}
+      Dim bounds() As String = New String() {seg.Substring(0, cut), seg.Substring(cut + 1)}
 
       Dim i_lower As Integer = -1
-      Select Case stuff(0).ToUpperInvariant
+      Select Case bounds(0).ToUpperInvariant
         Case "MIN", "MINIMUM", "MINVALUE"
           i_lower = Integer.MinValue
         Case "MAX", "MAXIMUM", "MAXVALUE"
           i_lower = Integer.MaxValue
         Case Else
-          If (Not Integer.TryParse(stuff(0), i_lower)) Then
-            msg = "Invalid fragment encountered in Range: " & stuff(0)
+          If (Not Integer.TryParse(bounds(0), i_lower)) Then
+            msg = "Invalid fragment encountered in Range: " & bounds(0)
             Return Nothing
           End If
       End Select
 
       Dim i_upper As Integer = -1
-      Select Case stuff(1).ToUpperInvariant
+      Select Case bounds(1).ToUpperInvariant
         Case "MIN", "MINIMUM", "MINVALUE"
           i_upper = Integer.MinValue
         Case "MAX", "MAXIMUM", "MAXVALUE"
           i_upper = Integer.MaxValue
         Case Else
-          If (Not Integer.TryParse(stuff(1), i_upper)) Then
-            msg = "Invalid fragment encountered in Range: " & stuff(1)
+          If (Not Integer.TryParse(bounds(1), i_upper)) Then
+            msg = "Invalid fragment encountered in Range: " & bounds(1)
             Return Nothing
           End If
       End Select
@@ -464,14 +464,14 @@ Namespace Grasshopper.Kernel.Data
     Private Function ParseGroup(ByVal seg As String, ByVal b_invert As Boolean, ByRef msg As String) As GH_PatternElement
       ' Every member must parse as an integer; an empty member, as in "1||2", fails the whole
       ' group.
-      Dim stuff() As String = seg.Split("|"c)
+      Dim members() As String = seg.Split("|"c)
       Dim lst As New List(Of Integer)
-      For i As Integer = 0 To stuff.Length - 1
+      For i As Integer = 0 To members.Length - 1
         Dim j As Integer = -1
-        If (Integer.TryParse(stuff(i), j)) Then
+        If (Integer.TryParse(members(i), j)) Then
           lst.Add(j)
         Else
-          msg = "Invalid member in group encountered: " & stuff(i)
+          msg = "Invalid member in group encountered: " & members(i)
           Return Nothing
         End If
       Next
