@@ -416,8 +416,8 @@ Namespace Grasshopper.Kernel.Parameters
             ' persistent_value stays NaN unless there is exactly one persistent value, and NaN
             ' never equals anything, so no item is checked then.
             If (Me.SourceCount = 0 AndAlso Me.PersistentDataCount = 1) Then
-              Dim hack = Me.PersistentData.FirstItem(True)
-              If (hack IsNot Nothing) Then persistent_value = hack.Value
+              Dim first_item = Me.PersistentData.FirstItem(True)
+              If (first_item IsNot Nothing) Then persistent_value = first_item.Value
             End If
 
             For Each nv As Param_Number.NamedValue In Me.m_namedValues
