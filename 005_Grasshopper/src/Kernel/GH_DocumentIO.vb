@@ -94,9 +94,9 @@ Public Class GH_DocumentIO
     Private Sub ShowMessages(ByVal ex As Exception, Optional ByVal prompt As String = Nothing, Optional ByVal title As String = Nothing)
         If ex Is Nothing Then Exit Sub
 
-        Dim mess As New List(Of String)
-        mess.Add(ex.Message)
-        ShowMessages(mess, prompt, title)
+        Dim messages As New List(Of String)
+        messages.Add(ex.Message)
+        ShowMessages(messages, prompt, title)
     End Sub
     Private Sub ShowMessages(ByVal errors As List(Of String), Optional ByVal prompt As String = Nothing, Optional ByVal title As String = Nothing)
         If (errors Is Nothing) Then Exit Sub
@@ -111,8 +111,8 @@ Public Class GH_DocumentIO
         ' error.
         If res = DialogResult.Yes Then
             Dim archive As New GH_Archive
-            For Each mess As String In errors
-                archive.AddMessage(mess, GH_Message_Type.error)
+            For Each message As String In errors
+                archive.AddMessage(message, GH_Message_Type.error)
             Next
             archive.ShowMessageLog()
         End If
