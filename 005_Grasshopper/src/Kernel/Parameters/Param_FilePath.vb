@@ -37,9 +37,9 @@ Namespace Grasshopper.Kernel.Parameters
     End Function
 
     Protected Overrides Function PreferredCast(data As Object) As GH_String
-      Dim strang = TryCast(data, String)
-      If Not strang Is Nothing Then
-        Return New GH_String(strang)
+      Dim s = TryCast(data, String)
+      If Not s Is Nothing Then
+        Return New GH_String(s)
       End If
 
       Return Nothing
