@@ -150,8 +150,8 @@ Namespace Grasshopper.Kernel.Special
            "first part of the path (""A"" is not present in the Target mask, thus it disappears), " &
            "<i>and</i> inverting the item and path indices. This mask combination will 'flip' a " &
            "data matrix along the diagonal.<BR><BR>"
-      Dim ttt As New GH_HtmlFormatter(Me, Me.Name, s)
-      ttt.AddRemark("There are additional placeholders available for target masks which allow " &
+      Dim formatter As New GH_HtmlFormatter(Me, Me.Name, s)
+      formatter.AddRemark("There are additional placeholders available for target masks which allow " &
                     "you to track your overall progress in the data tree iteration.<BR>" &
                     Environment.NewLine &
                     "The ""path_index"" placeholder is an integer which is incremented for every new " &
@@ -161,7 +161,7 @@ Namespace Grasshopper.Kernel.Special
                     "tree.<BR>" & Environment.NewLine &
                     "The ""item_count"" placeholder represents the total number of items in the current branch.",
                     GH_HtmlFormatterPalette.Black, GH_HtmlFormatterPalette.White)
-      Return ttt.HtmlFormat()
+      Return formatter.HtmlFormat()
     End Function
 
     ''' <summary>
