@@ -398,8 +398,8 @@ Namespace Grasshopper.Kernel.Special
             ' If GetEdges gives Nothing, the empty array means no edges are drawn.
             Dim edges = If(bbox.GetEdges(), Array.Empty(Of Line))
             For ii As Integer = 0 To edges.Length - 1
-              Dim egge = edges(ii)
-              args.Display.DrawPatternedLine(egge.From, egge.To, mask_color, 240, 1)
+              Dim edge = edges(ii)
+              args.Display.DrawPatternedLine(edge.From, edge.To, mask_color, 240, 1)
             Next
 
             args.Display.DrawBoxCorners(bbox, mask_color, 10.0 / s, args.DefaultCurveThickness * 2)
@@ -410,7 +410,7 @@ Namespace Grasshopper.Kernel.Special
           Dim branches As New List(Of BranchDisplay) : branches.Capacity = ni
 
           Dim count As Integer = 0
-          Dim branh_int As New Interval(0, ni - 1)
+          Dim branch_interval As New Interval(0, ni - 1)
 
           For ii As Integer = 0 To ni - 1
             Dim q_path = tree.Path(ii)
@@ -420,7 +420,7 @@ Namespace Grasshopper.Kernel.Special
             If Not Attributes.Selected Then
               ' Branches are shaded by position: the first is black and the last is white. With 5
               ' branches, branch 2 maps to 0.5 * 255 = 127.5, which CInt rounds to 128.
-              Dim z As Integer = CInt(branh_int.NormalizedParameterAt(ii) * 255.0)
+              Dim z As Integer = CInt(branch_interval.NormalizedParameterAt(ii) * 255.0)
               bd.MaskColor = Color.FromArgb(z, z, z)
             End If
 
