@@ -473,17 +473,17 @@ Public NotInheritable Class GH_ComponentServer
 
     ' The mask clears bit 16 only. A value that is zero after masking ranks as 256, so it sorts
     ' after lower values. Example: values 2 and 0 compare as 2 and 256.
-    Dim AligibnmentA As Integer = CType(A.Exposure, Integer) And &HFFFEFFFF
+    Dim AlignmentA As Integer = CType(A.Exposure, Integer) And &HFFFEFFFF
 
-    Dim AligibnmentB As Integer = CType(B.Exposure, Integer) And &HFFFEFFFF
+    Dim AlignmentB As Integer = CType(B.Exposure, Integer) And &HFFFEFFFF
     Dim HasDropDownA As Boolean = ((A.Exposure And GH_Exposure.dropdown) = GH_Exposure.dropdown)
 
     Dim HasDropDownB As Boolean = ((B.Exposure And GH_Exposure.dropdown) = GH_Exposure.dropdown)
-    If (AligibnmentA = 0) Then AligibnmentA = 256
+    If (AlignmentA = 0) Then AlignmentA = 256
 
-    If (AligibnmentB = 0) Then AligibnmentB = 256
+    If (AlignmentB = 0) Then AlignmentB = 256
 
-    Dim align As Integer = AligibnmentA.CompareTo(AligibnmentB)
+    Dim align As Integer = AlignmentA.CompareTo(AlignmentB)
     ' At the same masked value, entries without the dropdown flag come before those with it, and
     ' names decide the rest using culture-sensitive CompareTo.
     If (align = 0) Then
