@@ -42,12 +42,12 @@ Namespace Grasshopper.Kernel
       ' A Nothing list counts as having no nulls.
       If (L Is Nothing) Then Return 0
 
-      Dim dummy As Integer = 0
+      Dim count As Integer = 0
       For i As Integer = 0 To L.Count - 1
-        If (L(i) Is Nothing) Then dummy += 1
+        If (L(i) Is Nothing) Then count += 1
       Next
 
-      Return dummy
+      Return count
     End Function
 
     ''' <summary>
