@@ -281,7 +281,7 @@ Namespace Grasshopper.Kernel.Parameters
       Dim centralindic_item = GH_DocumentObject.Menu_AppendItem(item.DropDown, "Central Indic")
 
       'Iranian
-      Dim ersian_item = GH_DocumentObject.Menu_AppendItem(item.DropDown, "Iranian")
+      Dim iranian_item = GH_DocumentObject.Menu_AppendItem(item.DropDown, "Iranian")
 
       'Armenian
 
@@ -389,10 +389,10 @@ Namespace Grasshopper.Kernel.Parameters
 
       '----------- Iranian ----------- '
 
-      GH_DocumentObject.Menu_AppendItem(ersian_item.DropDown, "Tajik", AddressOf CultureClicked, My.Resources.Res_CultureFlags.Tajikistan_20x20, 1064)
-      GH_DocumentObject.Menu_AppendItem(ersian_item.DropDown, "Persian", AddressOf CultureClicked, My.Resources.Res_CultureFlags.Iran_20x20, 1065)
-      GH_DocumentObject.Menu_AppendItem(ersian_item.DropDown, "Pashto", AddressOf CultureClicked, My.Resources.Res_CultureFlags.Afganistan_20x20, 1123)
-      GH_DocumentObject.Menu_AppendItem(ersian_item.DropDown, "Dari", AddressOf CultureClicked, My.Resources.Res_CultureFlags.Afganistan_20x20, 1164)
+      GH_DocumentObject.Menu_AppendItem(iranian_item.DropDown, "Tajik", AddressOf CultureClicked, My.Resources.Res_CultureFlags.Tajikistan_20x20, 1064)
+      GH_DocumentObject.Menu_AppendItem(iranian_item.DropDown, "Persian", AddressOf CultureClicked, My.Resources.Res_CultureFlags.Iran_20x20, 1065)
+      GH_DocumentObject.Menu_AppendItem(iranian_item.DropDown, "Pashto", AddressOf CultureClicked, My.Resources.Res_CultureFlags.Afganistan_20x20, 1123)
+      GH_DocumentObject.Menu_AppendItem(iranian_item.DropDown, "Dari", AddressOf CultureClicked, My.Resources.Res_CultureFlags.Afganistan_20x20, 1164)
 
 
       '----------- Celtic ----------- '
