@@ -28,12 +28,12 @@ Public Class GH_ConicGraph : Inherits GH_AbstractGraph
     End Sub
     Protected Overrides Function CreateDerivedDuplicate() As GH_AbstractGraph
         ' Only the grip position is copied. The curve is rebuilt lazily from it.
-        Dim ming As New GH_ConicGraph
+        Dim dup As New GH_ConicGraph
 
-        ming.Cx = Me.Cx
-        ming.Cy = Me.Cy
+        dup.Cx = Me.Cx
+        dup.Cy = Me.Cy
 
-        Return ming
+        Return dup
     End Function
 
     Protected Overrides Sub CreateGrips()
