@@ -498,9 +498,9 @@ Namespace Grasshopper.Kernel
             Const sMid As String = " </b><i> ("
             Const sBack As String = ") </i></dt>"
             s = sFront & param.NickName & sMid & param.TypeName & sBack & lf
-            Const sFrontt As String = "  <dd> "
-            Const sBackk As String = " </dd>"
-            s &= sFrontt & param.Description & sBackk & lf
+            Const sDescFront As String = "  <dd> "
+            Const sDescBack As String = " </dd>"
+            s &= sDescFront & param.Description & sDescBack & lf
             Return s
         End Function 'generateParameterHelp
 #End Region
