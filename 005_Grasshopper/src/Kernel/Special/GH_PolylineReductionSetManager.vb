@@ -105,12 +105,12 @@ Namespace Grasshopper.Kernel.Special
 
             If (reduction_set Is Nothing) Then Return Nothing
 
-            Dim smooth_magic As Integer = index
+            Dim last_pass As Integer = index
             Dim smooth_factor As Double = 0.5
 
             For Each plin As Polyline In reduction_set 'reduction_set is an array
                 ' Runs index + 1 times, so even level 0 is smoothed once.
-                For i As Integer = 0 To smooth_magic 'smooth_magic is the index
+                For i As Integer = 0 To last_pass 'last_pass is the index
                     plin.Smooth(0.5)
                 Next
             Next
