@@ -111,7 +111,7 @@ Namespace Grasshopper.Kernel.Special
             For Each plin As Polyline In reduction_set 'reduction_set is an array
                 ' Runs index + 1 times, so even level 0 is smoothed once.
                 For i As Integer = 0 To last_pass 'last_pass is the index
-                    plin.Smooth(0.5)
+                    plin.Smooth(smooth_factor)
                 Next
             Next
 
