@@ -464,7 +464,7 @@ Namespace Grasshopper.Kernel.Types
             If Not (GH_Convert.GetBrepFromDocument(objRef.Document, objRef.ObjectId, brp)) Then
               Return False
             End If
-            If (Me.m_refdata.m_RefIndex >= CInt(brp.Faces.Count)) Then
+            If (Me.m_refdata.m_RefIndex >= brp.Faces.Count) Then
               Return False
             End If
             srf = brp.Faces(Me.m_refdata.m_RefIndex)
