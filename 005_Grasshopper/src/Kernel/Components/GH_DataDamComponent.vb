@@ -450,7 +450,7 @@ Namespace Grasshopper.Kernel.Components
 
       Dim modeValue As Int32 = BufferMode.Delay
       reader.TryGetInt32("BufferMode", modeValue)
-      Select Case CInt(modeValue)
+      Select Case modeValue
         Case 0 : Me.Mode = BufferMode.Never
         Case 1 : Me.Mode = BufferMode.Always
         Case Else : Me.Mode = BufferMode.Delay
