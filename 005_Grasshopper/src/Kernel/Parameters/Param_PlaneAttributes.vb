@@ -77,7 +77,7 @@ Namespace Grasshopper.Kernel.Parameters
         Dim gumballPlane = Conduit.Gumball.Frame.Plane
         ' The whole gumball frame is copied, so both rotation and translation end up in the stored
         ' plane.
-        CType(Value, GH_Plane).Value = gumballPlane
+        Value.Value = gumballPlane
 
         Return True
       End Function

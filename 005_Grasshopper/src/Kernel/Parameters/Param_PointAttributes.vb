@@ -67,7 +67,7 @@ Namespace Grasshopper.Kernel.Parameters
         Dim gumballPlane = Conduit.Gumball.Frame.Plane
         ' Only the frame origin is kept. Any rotation of the frame is dropped, because a point has
         ' no orientation.
-        CType(Value, GH_Point).Value = gumballPlane.Origin
+        Value.Value = gumballPlane.Origin
 
         Return True
       End Function
