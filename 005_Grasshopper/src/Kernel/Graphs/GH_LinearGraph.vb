@@ -162,9 +162,7 @@ Namespace Grasshopper.Kernel.Graphs
 
         Dim p0 As New PointF(0.0F, Convert.ToSingle(y0))
         Dim p1 As New PointF(1.0F, Convert.ToSingle(y1))
-        Dim points() As PointF = {p0, p1}
-
-        Return points
+        Return {p0, p1}
 
       Else
 
@@ -174,9 +172,7 @@ Namespace Grasshopper.Kernel.Graphs
 
         Dim p0 As New PointF(Convert.ToSingle(ln.From.X), Convert.ToSingle(ln.From.Y))
         Dim p1 As New PointF(Convert.ToSingle(ln.To.X), Convert.ToSingle(ln.To.Y))
-        Dim points() As PointF = {p0, p1}
-
-        Return points
+        Return {p0, p1}
 
       End If
 
