@@ -81,8 +81,7 @@ Namespace Grasshopper.Kernel
       Get
         ' Left edge at the vertical middle of the last laid-out bounding box; Top 10 and Bottom 30
         ' give Y 20. The value stays stale until Layout runs.
-        Dim pp As New PointF(m_boundingbox.Left, 0.5F * (m_boundingbox.Top + m_boundingbox.Bottom))
-        Return pp
+        Return New PointF(m_boundingbox.Left, 0.5F * (m_boundingbox.Top + m_boundingbox.Bottom))
       End Get
     End Property
     ''' <summary>
@@ -91,8 +90,7 @@ Namespace Grasshopper.Kernel
     Public Overridable ReadOnly Property OutputGrip() As PointF Implements IGH_Attributes.OutputGrip
       Get
         ' Right-edge counterpart of InputGrip, at the same height.
-        Dim pp As New PointF(m_boundingbox.Right, 0.5F * (m_boundingbox.Top + m_boundingbox.Bottom))
-        Return pp
+        Return New PointF(m_boundingbox.Right, 0.5F * (m_boundingbox.Top + m_boundingbox.Bottom))
       End Get
     End Property
 
