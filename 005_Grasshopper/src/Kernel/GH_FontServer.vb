@@ -34,8 +34,7 @@ Public NotInheritable Class GH_FontServer
 
     Public Shared Function CreateFont(ByVal [family] As String, ByVal [size] As Single, ByVal [style] As FontStyle) As Font
         Try
-            Dim tempFont As New Font([family], [size], [style])
-            Return tempFont
+            Return New Font([family], [size], [style])
         Catch ex As Exception
             ' The search below runs only when construction threw.
             Tracing.Assert(New Guid("{5C2B4E1A-8F0D-4B63-9E61-2D7F9A3C4B10}"), "Font family: " & [family] & " is not available on this system")
