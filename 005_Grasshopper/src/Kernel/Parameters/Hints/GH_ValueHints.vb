@@ -15,8 +15,7 @@ Namespace Grasshopper.Kernel.Parameters.Hints
     End Property
     Public ReadOnly Property HintID() As Guid Implements IGH_TypeHint.HintID
       Get
-        Dim id As New Guid("{3CDA2745-22AC-4244-9B04-97A5255FA60F}")
-        Return id
+        Return New Guid("{3CDA2745-22AC-4244-9B04-97A5255FA60F}")
       End Get
     End Property
     Public Function Cast(ByVal data As Object, ByRef target As Object) As Boolean Implements IGH_TypeHint.Cast
@@ -48,8 +47,7 @@ Namespace Grasshopper.Kernel.Parameters.Hints
     End Property
     Public ReadOnly Property HintID() As Guid Implements IGH_TypeHint.HintID
       Get
-        Dim id As New Guid("{EFE48AE7-2987-421b-A33A-1F7BE1C3F050}")
-        Return id
+        Return New Guid("{EFE48AE7-2987-421b-A33A-1F7BE1C3F050}")
       End Get
     End Property
     Public Function Cast(ByVal data As Object, ByRef target As Object) As Boolean Implements IGH_TypeHint.Cast
@@ -79,8 +77,7 @@ Namespace Grasshopper.Kernel.Parameters.Hints
     End Property
     Public ReadOnly Property HintID() As Guid Implements IGH_TypeHint.HintID
       Get
-        Dim id As New Guid("{8E991E99-5FB8-41e1-928D-1BBA8FB9F7D7}")
-        Return id
+        Return New Guid("{8E991E99-5FB8-41e1-928D-1BBA8FB9F7D7}")
       End Get
     End Property
     Public Function Cast(ByVal data As Object, ByRef target As Object) As Boolean Implements IGH_TypeHint.Cast
@@ -110,8 +107,7 @@ Namespace Grasshopper.Kernel.Parameters.Hints
     End Property
     Public ReadOnly Property HintID() As Guid Implements IGH_TypeHint.HintID
       Get
-        Dim id As New Guid("{ABF1FD1B-DBE5-4be6-9832-D8DC105E207F}")
-        Return id
+        Return New Guid("{ABF1FD1B-DBE5-4be6-9832-D8DC105E207F}")
       End Get
     End Property
     Public Function Cast(ByVal data As Object, ByRef target As Object) As Boolean Implements IGH_TypeHint.Cast
@@ -142,8 +138,7 @@ Namespace Grasshopper.Kernel.Parameters.Hints
     End Property
     Public ReadOnly Property HintID() As Guid Implements IGH_TypeHint.HintID
       Get
-        Dim id As New Guid("{D60527F5-B5AF-4ef6-8970-5F96FE412559}")
-        Return id
+        Return New Guid("{D60527F5-B5AF-4ef6-8970-5F96FE412559}")
       End Get
     End Property
     ''' <summary>
@@ -177,8 +172,7 @@ Namespace Grasshopper.Kernel.Parameters.Hints
     End Property
     Public ReadOnly Property HintID() As Guid Implements IGH_TypeHint.HintID
       Get
-        Dim id As New Guid("{48D01794-D3D8-4aef-990E-127168822244}")
-        Return id
+        Return New Guid("{48D01794-D3D8-4aef-990E-127168822244}")
       End Get
     End Property
     ''' <summary>
