@@ -528,8 +528,7 @@ Namespace Grasshopper.Kernel.Types
     End Class
 
     Public Overrides Function EmitProxy() As IGH_GooProxy
-      Dim prox As New GH_TextDotProxy(Me)
-      Return prox
+      Return New GH_TextDotProxy(Me)
     End Function
 #End Region
   End Class
