@@ -92,14 +92,12 @@ Namespace Grasshopper.Kernel.Types.Transforms
     End Function
 
     Public Function Duplicate() As ITransform Implements ITransform.Duplicate
-      Dim nxf As New Rotation(m_center, m_axis, m_angle)
-      Return nxf
+      Return New Rotation(m_center, m_axis, m_angle)
     End Function
 
     Public Function Reverse() As ITransform Implements ITransform.Reverse
       ' The inverse keeps the same center and axis and negates the angle. A zero angle stays zero.
-      Dim ixf As New Rotation(Me.RotationCenter, Me.RotationAxis, -Me.RotationAngle)
-      Return ixf
+      Return New Rotation(Me.RotationCenter, Me.RotationAxis, -Me.RotationAngle)
     End Function
 
     Public Property RotationCenter() As Point3d
@@ -203,8 +201,7 @@ Namespace Grasshopper.Kernel.Types.Transforms
     End Sub
 
     Public Function Duplicate() As ITransform Implements ITransform.Duplicate
-      Dim gtrans As New Generic(m_transform)
-      Return gtrans
+      Return New Generic(m_transform)
     End Function
 
     Public Function Reverse() As ITransform Implements ITransform.Reverse
@@ -318,8 +315,7 @@ Namespace Grasshopper.Kernel.Types.Transforms
     End Sub
 
     Public Function Duplicate() As ITransform Implements ITransform.Duplicate
-      Dim sct As New Scale(m_frame, m_x, m_y, m_z)
-      Return sct
+      Return New Scale(m_frame, m_x, m_y, m_z)
     End Function
 
     Public Function Reverse() As ITransform Implements ITransform.Reverse
@@ -328,8 +324,7 @@ Namespace Grasshopper.Kernel.Types.Transforms
       Dim ix As Double = If(m_x = 0, 1.0, 1.0 / m_x)
       Dim iy As Double = If(m_y = 0, 1.0, 1.0 / m_y)
       Dim iz As Double = If(m_z = 0, 1.0, 1.0 / m_z)
-      Dim ixf As New Scale(ScalingFrame, ix, iy, iz)
-      Return ixf
+      Return New Scale(ScalingFrame, ix, iy, iz)
     End Function
 
     Public Property ScalingFrame() As Rhino.Geometry.Plane
