@@ -628,7 +628,7 @@ Namespace Grasshopper.Kernel.Special
     Private m_minimum As Decimal = 0
     Private m_maximum As Decimal = 10
     Private m_range As Decimal = 1
-    Private m_value As Decimal = 0.25D
+    Private m_value As Decimal = gDefaultValue
     Private m_decimals As Integer = 2
     Private m_limit As Boolean = True
     Private m_display As String = "{0}"
