@@ -32,9 +32,9 @@ Namespace Grasshopper.Kernel.Special
       Private ReadOnly Property SliderBounds As Rectangle
         Get
           Dim r As Rectangle = ClientBounds
-          Dim name As Integer = r.Width \ 3
-          r.X += name
-          r.Width -= name
+          Dim nameWidth As Integer = r.Width \ 3
+          r.X += nameWidth
+          r.Width -= nameWidth
           Return r
         End Get
       End Property
