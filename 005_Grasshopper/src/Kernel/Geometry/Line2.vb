@@ -60,15 +60,15 @@ Namespace Grasshopper.Kernel.Geometry
     End Function
     ''' <summary>As Intersect with one parameter; t1 is the parameter along B.</summary>
     Public Overloads Shared Function Intersect(ByVal A As Line2, ByVal B As Line2, ByRef t0 As Double, ByRef t1 As Double) As LineX
-      Dim num As Double = ((B.By - B.Ay) * (A.Bx - A.Ax)) - ((B.Bx - B.Ax) * (A.By - A.Ay))
-      Dim num2 As Double = ((B.Bx - B.Ax) * (A.Ay - B.Ay)) - ((B.By - B.Ay) * (A.Ax - B.Ax))
-      Dim num3 As Double = ((A.Bx - A.Ax) * (A.Ay - B.Ay)) - ((A.By - A.Ay) * (A.Ax - B.Ax))
-      If (Math.Abs(num) < tolerance) Then
-        If ((Math.Abs(num2) < tolerance) AndAlso (Math.Abs(num3) < tolerance)) Then Return LineX.Coincident
+      Dim denominator As Double = ((B.By - B.Ay) * (A.Bx - A.Ax)) - ((B.Bx - B.Ax) * (A.By - A.Ay))
+      Dim numeratorA As Double = ((B.Bx - B.Ax) * (A.Ay - B.Ay)) - ((B.By - B.Ay) * (A.Ax - B.Ax))
+      Dim numeratorB As Double = ((A.Bx - A.Ax) * (A.Ay - B.Ay)) - ((A.By - A.Ay) * (A.Ax - B.Ax))
+      If (Math.Abs(denominator) < tolerance) Then
+        If ((Math.Abs(numeratorA) < tolerance) AndAlso (Math.Abs(numeratorB) < tolerance)) Then Return LineX.Coincident
         Return LineX.Parallel
       End If
-      t0 = (num2 / num)
-      t1 = (num3 / num)
+      t0 = (numeratorA / denominator)
+      t1 = (numeratorB / denominator)
       Return LineX.Point
     End Function
   End Class

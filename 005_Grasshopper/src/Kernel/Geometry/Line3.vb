@@ -20,7 +20,7 @@ Namespace Grasshopper.Kernel.Geometry
 #Region "constructors & simple operators"
     ''' <summary>
     ''' Absolute tolerance on the 2D cross products in Intersect. It does not scale with coordinate
-    ''' size: two directions of length 1e-7 give |num| of at most 1e-14 and always count as
+    ''' size: two directions of length 1e-7 give |denominator| of at most 1e-14 and always count as
     ''' parallel.
     ''' </summary>
     Private Shared tolerance As Double = 0.00000000000001
@@ -200,45 +200,45 @@ Namespace Grasshopper.Kernel.Geometry
     End Function
     ''' <summary>
     ''' Only x and y enter the test, so the z arguments do not affect the result; these are the xy
-    ''' projections of the infinite lines AB and CD. num is the 2D cross product of the two
+    ''' projections of the infinite lines AB and CD. denominator is the 2D cross product of the two
     ''' directions, and t is the parameter along AB.
     ''' </summary>
     Public Overloads Shared Function Intersect(ByVal Ax As Double, ByVal Ay As Double, ByVal Az As Double, ByVal Bx As Double, ByVal By As Double, ByVal Bz As Double, ByVal Cx As Double, ByVal Cy As Double, ByVal Cz As Double, ByVal Dx As Double, ByVal Dy As Double, ByVal Dz As Double, ByRef t As Double) As LineX
-      Dim num As Double = ((Dy - Cy) * (Bx - Ax)) - ((Dx - Cx) * (By - Ay))
-      Dim num2 As Double = ((Dx - Cx) * (Ay - Cy)) - ((Dy - Cy) * (Ax - Cx))
+      Dim denominator As Double = ((Dy - Cy) * (Bx - Ax)) - ((Dx - Cx) * (By - Ay))
+      Dim numeratorA As Double = ((Dx - Cx) * (Ay - Cy)) - ((Dy - Cy) * (Ax - Cx))
       ' On Parallel or Coincident, t is left as the caller passed it, so check the returned LineX
       ' before reading t.
-      If (Math.Abs(num) < tolerance) Then
-        Dim num3 As Double = ((Bx - Ax) * (Ay - Cy)) - ((By - Ay) * (Ax - Cx))
-        ' num2 and num3 both near zero means C lies on the line through A and B.
-        If ((Math.Abs(num2) < tolerance) AndAlso (Math.Abs(num3) < tolerance)) Then
+      If (Math.Abs(denominator) < tolerance) Then
+        Dim numeratorB As Double = ((Bx - Ax) * (Ay - Cy)) - ((By - Ay) * (Ax - Cx))
+        ' numeratorA and numeratorB both near zero means C lies on the line through A and B.
+        If ((Math.Abs(numeratorA) < tolerance) AndAlso (Math.Abs(numeratorB) < tolerance)) Then
           Return LineX.Coincident
         End If
         Return LineX.Parallel
       End If
       ' t is not clamped. Values outside 0..1 mean the lines cross beyond A or B.
-      t = (num2 / num)
+      t = (numeratorA / denominator)
       Return LineX.Point
     End Function
     Public Overloads Shared Function Intersect(ByVal A As Line3, ByVal B As Line3, ByRef t0 As Double, ByRef t1 As Double) As LineX
       Return Line3.Intersect(A.Ax, A.Ay, A.Az, A.Bx, A.By, A.Bz, B.Ax, B.Ay, B.Az, B.Bx, B.By, B.Bz, t0, t1)
     End Function
     ''' <summary>
-    ''' t1 is the parameter along CD. For example, A=(0,0), B=(2,0), C=(1,-1), D=(1,1) give num=4,
+    ''' t1 is the parameter along CD. For example, A=(0,0), B=(2,0), C=(1,-1), D=(1,1) give denominator=4,
     ''' t0=0.5 and t1=0.5, both at (1,0).
     ''' </summary>
     Public Overloads Shared Function Intersect(ByVal Ax As Double, ByVal Ay As Double, ByVal Az As Double, ByVal Bx As Double, ByVal By As Double, ByVal Bz As Double, ByVal Cx As Double, ByVal Cy As Double, ByVal Cz As Double, ByVal Dx As Double, ByVal Dy As Double, ByVal Dz As Double, ByRef t0 As Double, ByRef t1 As Double) As LineX
-      Dim num As Double = ((Dy - Cy) * (Bx - Ax)) - ((Dx - Cx) * (By - Ay))
-      Dim num2 As Double = ((Dx - Cx) * (Ay - Cy)) - ((Dy - Cy) * (Ax - Cx))
-      Dim num3 As Double = ((Bx - Ax) * (Ay - Cy)) - ((By - Ay) * (Ax - Cx))
-      If (Math.Abs(num) < tolerance) Then
-        If ((Math.Abs(num2) < tolerance) AndAlso (Math.Abs(num3) < tolerance)) Then
+      Dim denominator As Double = ((Dy - Cy) * (Bx - Ax)) - ((Dx - Cx) * (By - Ay))
+      Dim numeratorA As Double = ((Dx - Cx) * (Ay - Cy)) - ((Dy - Cy) * (Ax - Cx))
+      Dim numeratorB As Double = ((Bx - Ax) * (Ay - Cy)) - ((By - Ay) * (Ax - Cx))
+      If (Math.Abs(denominator) < tolerance) Then
+        If ((Math.Abs(numeratorA) < tolerance) AndAlso (Math.Abs(numeratorB) < tolerance)) Then
           Return LineX.Coincident
         End If
         Return LineX.Parallel
       End If
-      t0 = (num2 / num)
-      t1 = (num3 / num)
+      t0 = (numeratorA / denominator)
+      t1 = (numeratorB / denominator)
       Return LineX.Point
     End Function
 
