@@ -241,24 +241,24 @@ Namespace Grasshopper.Kernel
         target = DirectCast(CObj(dimension), GooType)
         Return True
       End If
-      Dim dimension2 As GH_RadialDimension = TryCast(target, GH_RadialDimension)
-      If (TypeOf data Is RadialDimension OrElse TypeOf data Is GH_RadialDimension) AndAlso GH_Convert.ToGHRadialDimension_Primary(data, dimension2) Then
-        target = DirectCast(CObj(dimension2), GooType)
+      Dim ghRadial As GH_RadialDimension = TryCast(target, GH_RadialDimension)
+      If (TypeOf data Is RadialDimension OrElse TypeOf data Is GH_RadialDimension) AndAlso GH_Convert.ToGHRadialDimension_Primary(data, ghRadial) Then
+        target = DirectCast(CObj(ghRadial), GooType)
         Return True
       End If
-      Dim dimension3 As GH_AngularDimension = TryCast(target, GH_AngularDimension)
-      If (TypeOf data Is AngularDimension OrElse TypeOf data Is GH_AngularDimension) AndAlso GH_Convert.ToGHAngularDimension_Primary(data, dimension3) Then
-        target = DirectCast(CObj(dimension3), GooType)
+      Dim ghAngular As GH_AngularDimension = TryCast(target, GH_AngularDimension)
+      If (TypeOf data Is AngularDimension OrElse TypeOf data Is GH_AngularDimension) AndAlso GH_Convert.ToGHAngularDimension_Primary(data, ghAngular) Then
+        target = DirectCast(CObj(ghAngular), GooType)
         Return True
       End If
-      Dim dimension4 As GH_OrdinateDimension = TryCast(target, GH_OrdinateDimension)
-      If (TypeOf data Is OrdinateDimension OrElse TypeOf data Is GH_OrdinateDimension) AndAlso GH_Convert.ToGHOrdinateDimension_Primary(data, dimension4) Then
-        target = DirectCast(CObj(dimension4), GooType)
+      Dim ghOrdinate As GH_OrdinateDimension = TryCast(target, GH_OrdinateDimension)
+      If (TypeOf data Is OrdinateDimension OrElse TypeOf data Is GH_OrdinateDimension) AndAlso GH_Convert.ToGHOrdinateDimension_Primary(data, ghOrdinate) Then
+        target = DirectCast(CObj(ghOrdinate), GooType)
         Return True
       End If
-      Dim dimension5 As GH_Centermark = TryCast(target, GH_Centermark)
-      If (TypeOf data Is Centermark OrElse TypeOf data Is GH_Centermark) AndAlso GH_Convert.ToGHCentermark_Primary(data, dimension5) Then
-        target = DirectCast(CObj(dimension5), GooType)
+      Dim ghCentermark As GH_Centermark = TryCast(target, GH_Centermark)
+      If (TypeOf data Is Centermark OrElse TypeOf data Is GH_Centermark) AndAlso GH_Convert.ToGHCentermark_Primary(data, ghCentermark) Then
+        target = DirectCast(CObj(ghCentermark), GooType)
         Return True
       End If
       Return False
