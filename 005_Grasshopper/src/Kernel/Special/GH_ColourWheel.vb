@@ -81,21 +81,21 @@ Namespace Grasshopper.Kernel.Special
       ' The wheel circle is set during rendering, so hit testing uses the position from the last
       ' draw.
       Dim circle As Circle = Me.Owner.State.Wheel
-      Dim num As Double = circle.Center.DistanceTo(New Point3d(CDbl(point.X), CDbl(point.Y), 0))
+      Dim distance As Double = circle.Center.DistanceTo(New Point3d(CDbl(point.X), CDbl(point.Y), 0))
       ' The extra 2 units let a click just outside the rim still pick the wheel.
-      Return num < Me.Owner.State.Wheel.Radius + 2
+      Return distance < Me.Owner.State.Wheel.Radius + 2
     End Function
 
     Public Overrides Function IsPickRegion(box As RectangleF, method As GH_PickBox) As Boolean
       Select Case method
         Case GH_PickBox.Crossing
-          Dim flag = False
+          Dim hit = False
           Dim circle As Circle = Me.Owner.State.Wheel
           ' The box touches the disc when its closest point to the centre is within the radius. A
           ' box that holds the centre gives distance 0.
           Dim closest As PointF = GH_GraphicsUtil.BoxClosestPoint(New PointF(Convert.ToSingle(circle.Center.X), Convert.ToSingle(circle.Center.Y)), box)
-          flag = circle.Center.DistanceTo(New Point3d(CDbl(closest.X), CDbl(closest.Y), 0)) < circle.Radius + 2 ' 2 for some margin
-          Return flag
+          hit = circle.Center.DistanceTo(New Point3d(CDbl(closest.X), CDbl(closest.Y), 0)) < circle.Radius + 2 ' 2 for some margin
+          Return hit
         Case GH_PickBox.Window
           Return MyBase.IsPickRegion(box, method)
       End Select
