@@ -328,7 +328,7 @@ Namespace Grasshopper.Kernel.Equivalence
     Friend Class EpsilonEqualityComparer
       Implements IEqualityComparer
 
-      Public Shared ReadOnly Tolerance As Double = 2.32830643653869628906E-10
+      Public Shared ReadOnly Tolerance As Double = Rhino.RhinoMath.ZeroTolerance
 
       ''' <summary>
       ''' These Shared overloads on Double hide the inherited Object members. Rhino's EpsilonEquals
