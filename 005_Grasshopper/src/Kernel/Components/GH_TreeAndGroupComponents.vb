@@ -408,13 +408,13 @@ Namespace Grasshopper.Kernel.Components
     Protected Overrides Sub SolveInstance(ByVal DA As IGH_DataAccess)
       DA.DisableGapLogic()
 
-      Dim dix As GH_Structure(Of IGH_Goo) = CType(Params.Input(0).VolatileData, GH_Structure(Of IGH_Goo))
-      If dix.IsEmpty Then Return
+      Dim tree As GH_Structure(Of IGH_Goo) = CType(Params.Input(0).VolatileData, GH_Structure(Of IGH_Goo))
+      If tree.IsEmpty Then Return
 
       'Verify that all paths have exactly the same length
-      Dim pathlength As Integer = dix.Path(0).Length
-      For i As Integer = 1 To dix.PathCount - 1
-        If dix.Path(i).Length <> pathlength Then
+      Dim pathlength As Integer = tree.Path(0).Length
+      For i As Integer = 1 To tree.PathCount - 1
+        If tree.Path(i).Length <> pathlength Then
           AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "All paths in the input tree must have the same length")
           Exit Sub
         End If
@@ -424,14 +424,14 @@ Namespace Grasshopper.Kernel.Components
       Dim info As Integer = -1
       ' With a single branch, the last index varies. For example, {2;5} holding [a,b] becomes
       ' {2;0} [a] and {2;1} [b].
-      If dix.PathCount = 1 Then
+      If tree.PathCount = 1 Then
         info = pathlength - 1
       Else
         ' Each path is compared with the first. The first differing index fixes info, and a
         ' difference at any other index aborts with an error.
-        For b As Integer = 1 To dix.PathCount - 1
+        For b As Integer = 1 To tree.PathCount - 1
           For i As Integer = 0 To pathlength - 1
-            If dix.Path(0)(i) <> dix.Path(b)(i) Then
+            If tree.Path(0)(i) <> tree.Path(b)(i) Then
               If info < 0 OrElse info = i Then
                 info = i
               Else
@@ -444,21 +444,21 @@ Namespace Grasshopper.Kernel.Components
       End If
 
       'Execute transformation
-      Dim dox As New GH_Structure(Of IGH_Goo)
+      Dim result As New GH_Structure(Of IGH_Goo)
       Dim jx As Integer = 0
       Do
         Dim lx As New List(Of IGH_Goo)
         ' Each output path copies the first input path, with only the varying index replaced by
         ' row jx.
-        Dim px As New GH_Path(dix.Path(0))
+        Dim px As New GH_Path(tree.Path(0))
         px(info) = jx
         Dim bit As Boolean = False
-        For i As Integer = 0 To dix.PathCount - 1
+        For i As Integer = 0 To tree.PathCount - 1
           ' Shorter branches are padded with Nothing so every item stays at its source branch's
           ' position. For example, {0;0} [a,b] and {0;1} [c] give {0;0} [a,c] and {0;1}
           ' [b,Nothing].
-          If jx < dix.Branches(i).Count Then
-            lx.Add(dix.Branches(i)(jx))
+          If jx < tree.Branches(i).Count Then
+            lx.Add(tree.Branches(i)(jx))
             bit = True
           Else
             lx.Add(Nothing)
@@ -466,12 +466,12 @@ Namespace Grasshopper.Kernel.Components
         Next
         ' Stops at the first row that no branch reaches, i.e. just past the longest branch.
         If (Not bit) Then Exit Do
-        dox.AppendRange(lx, px)
+        result.AppendRange(lx, px)
         jx += 1
       Loop While jx <= Int32.MaxValue
 
       'Assign output data
-      DA.SetDataTree(0, dox)
+      DA.SetDataTree(0, result)
     End Sub
 
 #End Region
