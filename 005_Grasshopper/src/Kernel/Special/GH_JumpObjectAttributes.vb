@@ -117,12 +117,12 @@ Namespace Grasshopper.Kernel.Special
         Return dirty
       End If
 
-      Dim moc As Boolean = False
+      Dim overContent As Boolean = False
       If (m_shapeBounds.Contains(e.CanvasLocation)) Then
-        moc = IsOnContent(e.CanvasLocation)
+        overContent = IsOnContent(e.CanvasLocation)
       End If
 
-      If (moc = m_mouseOverContent) Then Return False ' State did not change.
+      If (overContent = m_mouseOverContent) Then Return False ' State did not change.
       If (m_mouseOverContent) Then
         'State changed from true to false.
         m_mouseOverContent = False
