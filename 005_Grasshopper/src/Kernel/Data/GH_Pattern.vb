@@ -497,9 +497,9 @@ Namespace Grasshopper.Kernel.Data
       Dim chars() As Char = s_pat.ToCharArray
 
       ' Brackets do not nest; the first closing bracket ends the bracket state.
-      Dim depth As Boolean = False
+      Dim inBrackets As Boolean = False
       For i As Integer = 0 To chars.Length - 1
-        If (depth) Then
+        If (inBrackets) Then
           If (chars(i) = ","c) OrElse _
              (chars(i) = ";"c) OrElse _
              (chars(i) = ":"c) OrElse _
@@ -510,7 +510,7 @@ Namespace Grasshopper.Kernel.Data
           End If
 
           If (chars(i) = "]"c) Then
-            depth = False
+            inBrackets = False
           End If
         Else
           If (chars(i) = ","c) _
@@ -521,7 +521,7 @@ Namespace Grasshopper.Kernel.Data
           End If
 
           If (chars(i) = "["c) Then
-            depth = True
+            inBrackets = True
           End If
         End If
       Next
