@@ -294,10 +294,10 @@ Namespace Grasshopper.Kernel.Special
 
       Dim cblc As New SolidBrush(Color.FromArgb(fade, Color.Black))
 
-      Dim su As Boolean = Not DrawSimpleGraph()
+      Dim showLabels As Boolean = Not DrawSimpleGraph()
       ' Percent, min and max labels are dropped for small graphs and below zoom 0.5, but the
       ' dashed lines are still drawn.
-      If canvas.Viewport.Zoom < 0.5F Then su = False
+      If canvas.Viewport.Zoom < 0.5F Then showLabels = False
 
       ' Each dashed line sits at series(i) divided by the top tick, so the top tick lands on the
       ' top edge.
@@ -307,7 +307,7 @@ Namespace Grasshopper.Kernel.Special
         Dim y As Integer = Convert.ToInt32(rec.Bottom - (v * rec.Height))
         canvas.Graphics.DrawLine(penc, rec.Left, y, rec.Right, y)
 
-        If su = False Then Continue For
+        If showLabels = False Then Continue For
 
         ' For example, 0.025 gives "2.5%".
         Dim text As String = String.Format("{0}%", Math.Round(series(i) * 100, 1))
@@ -318,7 +318,7 @@ Namespace Grasshopper.Kernel.Special
       Next
 
       ' This early return must dispose both objects too, because the code below is skipped.
-      If su = False Then
+      If showLabels = False Then
         cblc.Dispose()
         penc.Dispose()
         Return
