@@ -154,8 +154,8 @@ Namespace Grasshopper.Kernel.Types
     Public Overrides Function ToString() As String
       If Me.Value Is Nothing Then Return "Null Light"
 
-      Dim ripples As String = String.Empty
-      If Me.IsReferencedGeometry Then ripples = "Referenced "
+      Dim prefix As String = String.Empty
+      If Me.IsReferencedGeometry Then prefix = "Referenced "
 
       ' Order matters here: a sun light also reports IsDirectionalLight, so the directional branch
       ' excludes suns. Without that, a sun would be labelled "Directional Light". A referenced
@@ -177,7 +177,7 @@ Namespace Grasshopper.Kernel.Types
         light_type = "Skylight"
       End If
 
-      Return String.Format("{0}{1}", ripples, light_type)
+      Return String.Format("{0}{1}", prefix, light_type)
     End Function
 
 #Region " Properties "
