@@ -223,7 +223,7 @@ Namespace Grasshopper.Kernel.Special
       End Sub
 
       Public Function TotalTurns() As Double
-        Dim num As Double = 0
+        Dim total As Double = 0
         Dim i As Integer = 1
         ' Each step between samples uses whichever of the three candidate differences is smallest,
         ' so crossing the 0/2π seam counts as a small step. For example, 6.2 to 0.1 rad counts as
@@ -231,21 +231,21 @@ Namespace Grasshopper.Kernel.Special
         Do While (i <= Me.Angles.Count - 1)
           Dim angle0 As Double = Me.Angles(i - 1)
           Dim angle1 As Double = Me.Angles(i)
-          Dim num4 As Double = angle1 - angle0
-          Dim num5 As Double = angle1 - (angle0 - (2.0 * Math.PI))
-          Dim num6 As Double = angle1 - (angle0 + (2.0 * Math.PI))
-          If ((Math.Abs(num4) <= Math.Abs(num5)) AndAlso (Math.Abs(num4) <= Math.Abs(num6))) Then
-            num += num4
-          ElseIf ((Math.Abs(num5) <= Math.Abs(num4)) AndAlso (Math.Abs(num5) <= Math.Abs(num6))) Then
-            num += num5
+          Dim diff As Double = angle1 - angle0
+          Dim diffPlus As Double = angle1 - (angle0 - (2.0 * Math.PI))
+          Dim diffMinus As Double = angle1 - (angle0 + (2.0 * Math.PI))
+          If ((Math.Abs(diff) <= Math.Abs(diffPlus)) AndAlso (Math.Abs(diff) <= Math.Abs(diffMinus))) Then
+            total += diff
+          ElseIf ((Math.Abs(diffPlus) <= Math.Abs(diff)) AndAlso (Math.Abs(diffPlus) <= Math.Abs(diffMinus))) Then
+            total += diffPlus
           Else
-            num += num6
+            total += diffMinus
           End If
           i += 1
         Loop
         ' The summed radians are converted to signed turns. Clockwise drags on screen give
         ' positive turns, because canvas Y grows downward.
-        Return (num / (2.0 * Math.PI))
+        Return (total / (2.0 * Math.PI))
       End Function
 
 
