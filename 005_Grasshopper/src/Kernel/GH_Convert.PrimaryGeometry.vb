@@ -252,14 +252,14 @@ Namespace Grasshopper.Kernel
 
 
       ' A value can pass IsNumeric and still be NaN, so each bound is checked on its own.
-      Dim ok_a As Double = n0._Double
-      If (Double.IsNaN(ok_a) = True) Then Return False
+      Dim bound_a As Double = n0._Double
+      If (Double.IsNaN(bound_a) = True) Then Return False
 
-      Dim ok_b As Double = n1._Double
-      If (Double.IsNaN(ok_b) = True) Then Return False
+      Dim bound_b As Double = n1._Double
+      If (Double.IsNaN(bound_b) = True) Then Return False
 
       ' The bounds are not reordered, so "5 to 0" gives a decreasing interval.
-      dest = New Interval(ok_a, ok_b)
+      dest = New Interval(bound_a, bound_b)
       Return True
     End Function
 #End Region
