@@ -452,20 +452,20 @@ Namespace Grasshopper.Kernel.Components
         ' row jx.
         Dim px As New GH_Path(tree.Path(0))
         px(info) = jx
-        Dim bit As Boolean = False
+        Dim rowHasItem As Boolean = False
         For i As Integer = 0 To tree.PathCount - 1
           ' Shorter branches are padded with Nothing so every item stays at its source branch's
           ' position. For example, {0;0} [a,b] and {0;1} [c] give {0;0} [a,c] and {0;1}
           ' [b,Nothing].
           If jx < tree.Branches(i).Count Then
             lx.Add(tree.Branches(i)(jx))
-            bit = True
+            rowHasItem = True
           Else
             lx.Add(Nothing)
           End If
         Next
         ' Stops at the first row that no branch reaches, i.e. just past the longest branch.
-        If (Not bit) Then Exit Do
+        If (Not rowHasItem) Then Exit Do
         result.AppendRange(lx, px)
         jx += 1
       Loop While jx <= Int32.MaxValue
