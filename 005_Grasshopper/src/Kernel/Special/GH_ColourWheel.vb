@@ -333,12 +333,12 @@ Namespace Grasshopper.Kernel.Special
       ' single value.
       tree.Graft(False)
 
-      Dim num2 As Integer = 0
+      Dim seed As Integer = 0
       For index As Integer = 0 To tree.BranchCount - 1
-        num2 += 3
+        seed += 3
         Dim path As GH_Path = tree.Path(index)
         ' The first argument grows by 3 for each branch, giving 3, 6, 9 and so on.
-        Dim palette As List(Of Color) = Me.State.CreatePalette(num2, tree.Branch(path)(0))
+        Dim palette As List(Of Color) = Me.State.CreatePalette(seed, tree.Branch(path)(0))
         Dim colours As New List(Of GH_Colour)
         For Each col As Color In palette
           colours.Add(New GH_Colour(col))
