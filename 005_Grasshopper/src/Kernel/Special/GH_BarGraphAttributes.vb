@@ -94,9 +94,9 @@ Namespace Grasshopper.Kernel.Special
             RenderPercentLines(canvas, gen, series)
           End If
         Else
-          Dim no As New SolidBrush(Color.FromArgb(GH_Canvas.ZoomFadeLow, Color.Black))
-          canvas.Graphics.DrawString("Bar graph contains no data…", GH_FontServer.ConsoleAdjusted, no, rec, GH_TextRenderingConstants.CenterCenter)
-          no.Dispose()
+          Dim noDataBrush As New SolidBrush(Color.FromArgb(GH_Canvas.ZoomFadeLow, Color.Black))
+          canvas.Graphics.DrawString("Bar graph contains no data…", GH_FontServer.ConsoleAdjusted, noDataBrush, rec, GH_TextRenderingConstants.CenterCenter)
+          noDataBrush.Dispose()
         End If
 
         RenderAreaOutline(canvas, rec)
@@ -272,17 +272,17 @@ Namespace Grasshopper.Kernel.Special
       'Render the bar count.
       If reg_fade > 5 Then
         Dim black As New SolidBrush(Color.FromArgb(reg_fade, Color.Black))
-        Dim pan As New Pen(Color.FromArgb(reg_fade, Color.Black))
+        Dim tickPen As New Pen(Color.FromArgb(reg_fade, Color.Black))
 
         For i As Integer = 0 To words.Count - 1
           canvas.Graphics.DrawString(words(i), GH_FontServer.ConsoleSmallAdjusted, black, wordboxes(i), GH_TextRenderingConstants.CenterCenter)
         Next
         For Each iter As Integer In above
-          canvas.Graphics.DrawLine(pan, iter, rec.Bottom - 3, iter, rec.Bottom)
+          canvas.Graphics.DrawLine(tickPen, iter, rec.Bottom - 3, iter, rec.Bottom)
         Next
 
         black.Dispose()
-        pan.Dispose()
+        tickPen.Dispose()
       End If
     End Sub
 
