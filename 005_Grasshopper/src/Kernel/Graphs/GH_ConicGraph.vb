@@ -52,7 +52,7 @@ Public Class GH_ConicGraph : Inherits GH_AbstractGraph
         Return Me.m_crv
     End Function
     Protected Function FitConic(ByVal S As Point3d) As NurbsCurve
-        Dim suv As NurbsCurve = Nothing
+        Dim conic As NurbsCurve = Nothing
         Dim g1, g2, g3, g4, g5 As Double
         Dim r, v As Double
         Dim w1, w2, w3 As Double
@@ -62,7 +62,7 @@ Public Class GH_ConicGraph : Inherits GH_AbstractGraph
         r = S.X
         v = S.Y
 
-        ' Leaving suv as Nothing here falls through to the straight-line fallback below.
+        ' Leaving conic as Nothing here falls through to the straight-line fallback below.
         If (r = v) Then
             'If r = v the curve would be the 45 degree line, which is the straight control line.
         Else
@@ -79,7 +79,7 @@ Public Class GH_ConicGraph : Inherits GH_AbstractGraph
             ' unit square use the fixed weight instead.
             If ((r <= 0) OrElse (r >= 1) OrElse (v <= 0) OrElse (v >= 1)) Then
                 'Just give me a STRAIGHT LINE!  Right 45 degree angle.
-                suv = MakeConic(10 ^ 6)
+                conic = MakeConic(10 ^ 6)
             Else
                 ' Worked example for S = (0.25, 0.5): g1 = 0.5, g2 = 0.25, g3 = 0.25, g4 = 2 and
                 ' g5 = 0.25. Then w1 ≈ −0.604 and w2 ≈ 0.104, giving rho1 ≈ −2.83 and rho2 ≈ 2.83,
@@ -99,24 +99,24 @@ Public Class GH_ConicGraph : Inherits GH_AbstractGraph
                 ' gives 1.
                 If g5 = 0.0F Then
                     'SPECIAL CASE
-                    suv = MakeConic(g2 / (2.0F * g3))
+                    conic = MakeConic(g2 / (2.0F * g3))
                 Else
 
                     Dim rho1 = ((g4 * (g5 / w1)) - w3)
                     Dim rho2 = ((g4 * (g5 / w2)) - w3)
 
-                    ' The first non-negative rho wins. If both are negative, suv stays Nothing and
+                    ' The first non-negative rho wins. If both are negative, conic stays Nothing and
                     ' the straight line is returned.
                     If rho1 >= 0 Then
-                        suv = MakeConic(1.0F / rho1)
+                        conic = MakeConic(1.0F / rho1)
                     ElseIf rho2 >= 0 Then
-                        suv = MakeConic(1.0F / rho2)
+                        conic = MakeConic(1.0F / rho2)
                     End If
                 End If
             End If
         End If
 
-        If suv Is Nothing Then
+        If conic Is Nothing Then
             pt = New Point3d(0, 0, 0)
             ps = New Point3d(1, 1, 0)
             Dim ln As LineCurve = New LineCurve(pt, ps)
@@ -128,25 +128,25 @@ Public Class GH_ConicGraph : Inherits GH_AbstractGraph
             pt = New Point3d(0, 0, 0)
             ' The mirror plane passes through the origin with normal (−1, 1), so it swaps x and y.
             xtmp = Transform.Mirror(pt, New Vector3d(-1, 1, 0))
-            suv.Transform(xtmp)
+            conic.Transform(xtmp)
         End If
 
-        Return suv
+        Return conic
     End Function
     Protected Function MakeConic(ByVal w As Double) As NurbsCurve
         ' A rational curve of order 3 (degree 2) with three control points. The clamped knots 0,
         ' 0, 1, 1 make it a single span.
-        Dim suv As New NurbsCurve(3, True, 3, 3)
-        suv.Points(0) = New ControlPoint(0, 0, 0)
-        suv.Points(1) = New ControlPoint(0, w, 0, w)
-        suv.Points(2) = New ControlPoint(1, 1, 0)
+        Dim conic As New NurbsCurve(3, True, 3, 3)
+        conic.Points(0) = New ControlPoint(0, 0, 0)
+        conic.Points(1) = New ControlPoint(0, w, 0, w)
+        conic.Points(2) = New ControlPoint(1, 1, 0)
 
-        suv.Knots(0) = 0
-        suv.Knots(1) = 0
-        suv.Knots(2) = 1
-        suv.Knots(3) = 1
+        conic.Knots(0) = 0
+        conic.Knots(1) = 0
+        conic.Knots(2) = 1
+        conic.Knots(3) = 1
 
-        Return suv
+        Return conic
     End Function
 
     Public Overrides Function GDI_GraphPath(ByVal reg As RectangleF) As PointF()
