@@ -110,8 +110,8 @@ namespace IOComponents.Rhinoceros.UserText
                 // Exact type match only, so subclasses of Param_ModelUnitSystem are left alone.
                 if (param.GetType() != typeof(Param_ModelUnitSystem))
                     continue;
-                var wat = param as Param_ModelUnitSystem;
-                wat.Values = new ModelUnitSystem[]
+                var unitParam = param as Param_ModelUnitSystem;
+                unitParam.Values = new ModelUnitSystem[]
                 {
                     new ModelUnitSystem.Value(UnitSystem.Inches),
                     new ModelUnitSystem.Value(UnitSystem.Feet),
