@@ -150,13 +150,13 @@ namespace IOComponents.Rhinoceros.Drafting
     {
       // Parameters saved under the older name "Hatch Scale Enabled" are renamed on load so lookups
       // by the current name still find them.
-      IGH_Param nexus = this.Params.Input.FirstOrDefault(x => x.Name == "Hatch Scale Enabled");
-      if (nexus != null)
-        nexus.Name = "Hatch Scaling";
+      IGH_Param oldInput = this.Params.Input.FirstOrDefault(x => x.Name == "Hatch Scale Enabled");
+      if (oldInput != null)
+        oldInput.Name = "Hatch Scaling";
 
-      IGH_Param nexus2 = this.Params.Output.FirstOrDefault(x => x.Name == "Hatch Scale Enabled");
-      if (nexus2 != null)
-        nexus2.Name = "Hatch Scaling";
+      IGH_Param oldOutput = this.Params.Output.FirstOrDefault(x => x.Name == "Hatch Scale Enabled");
+      if (oldOutput != null)
+        oldOutput.Name = "Hatch Scaling";
 
       // The rename runs before the base call, so the base sees the current names.
       base.AddedToDocument(document);
