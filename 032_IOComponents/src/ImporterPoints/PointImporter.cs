@@ -120,7 +120,7 @@ namespace IOComponents.ImporterPoints
             List<GH_Point> points = new List<GH_Point>();
             // String.Split only accepts a multi-character separator through the string[] overload,
             // so the separator is wrapped in a one-element array.
-            string[] dummy = new string[] { separator }; //annoying workaround...
+            string[] separators = new string[] { separator }; //annoying workaround...
 
             foreach (string line in lines)
             {
@@ -140,7 +140,7 @@ namespace IOComponents.ImporterPoints
                 {
                     continue; //skip lines without the maths;
                 }
-                string[] fragments = line.Split(dummy, StringSplitOptions.None);
+                string[] fragments = line.Split(separators, StringSplitOptions.None);
                 if (fragments == null || fragments.Length == 0)
                 {
                     continue;
