@@ -372,7 +372,7 @@ namespace IOComponents.Rhinoceros.Drafting
             // vertical or tilted faces stay level. If the normal is almost exactly world Z, the
             // projection is near zero and the fallback axis (Z, 0, -X) is used instead; for normal
             // (0,0,1) that gives X = (1,0,0).
-            Vector3d xAxis = (!Vector3d.Zero.EpsilonEquals(new Vector3d(cPlane.ZAxis.X, cPlane.ZAxis.Y, 0), 1.490116119385e-08)) ?
+            Vector3d xAxis = (!Vector3d.Zero.EpsilonEquals(new Vector3d(cPlane.ZAxis.X, cPlane.ZAxis.Y, 0), RhinoMath.SqrtEpsilon)) ?
               new Vector3d(-cPlane.ZAxis.Y, cPlane.ZAxis.X, 0) :
               new Vector3d(cPlane.ZAxis.Z, 0, -cPlane.ZAxis.X);
 
