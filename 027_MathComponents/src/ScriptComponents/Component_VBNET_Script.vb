@@ -238,25 +238,25 @@ Namespace ScriptComponents
         Dim VariableType As String = "System.Object"
         If hnt IsNot Nothing Then VariableType = hnt.TypeName
 
-        Dim ass As String = String.Empty
+        Dim assignment As String = String.Empty
         If (Params.Input(x).Access = GH_ParamAccess.list) Then
-          ass = My.Resources.VB_InputParamList_Template
+          assignment = My.Resources.VB_InputParamList_Template
 
         ElseIf (Params.Input(x).Access = GH_ParamAccess.item) Then
-          ass = My.Resources.VB_InputParam_Template
+          assignment = My.Resources.VB_InputParam_Template
 
         Else
           ASSERT(New Guid("{59BDA08B-E7BD-42e5-B72F-4740E62311B6}"), "Invalid Parameter Access flag. Source code generation failed.")
           Return String.Empty
         End If
 
-        ass = ass.Replace("{7F0A2DDA-D43D}", VariableName)
-        ass = ass.Replace("{C62D29C7-F213}", VariableType)
+        assignment = assignment.Replace("{7F0A2DDA-D43D}", VariableName)
+        assignment = assignment.Replace("{C62D29C7-F213}", VariableType)
         ' The input's position is written into the template, so that code reads the matching input
         ' by index. Reordering inputs changes which data each variable receives.
-        ass = ass.Replace("{C9474A41-931A}", x.ToString)
+        assignment = assignment.Replace("{C9474A41-931A}", x.ToString)
 
-        strInput.Append(ass & lf)
+        strInput.Append(assignment & lf)
       Next x
       Return strInput.ToString
     End Function
