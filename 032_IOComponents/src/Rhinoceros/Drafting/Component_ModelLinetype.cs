@@ -310,9 +310,9 @@ namespace IOComponents.Rhinoceros.Drafting
         }
         // This is a note only: the solve continues, and all the given taper values are still used.
         if (taperPositions != null && taperPositions.Length > 3)
-          this.AddRuntimeMessage((GH_RuntimeMessageLevel) 255, "Only extreme taper positions and maximum taper width will be interpolated.");
+          this.AddRuntimeMessage(GH_RuntimeMessageLevel.Remark, "Only extreme taper positions and maximum taper width will be interpolated.");
         if (taperWidths?.Length > 3)
-          this.AddRuntimeMessage((GH_RuntimeMessageLevel) 255, "Only extreme taper positions and maximum taper width will be interpolated.");
+          this.AddRuntimeMessage(GH_RuntimeMessageLevel.Remark, "Only extreme taper positions and maximum taper width will be interpolated.");
         // Edits start from the incoming linetype's attributes, so any input left empty keeps its
         // current value. With no incoming linetype, they start from default attributes.
         ModelLinetype.Attributes attributes = linetype?.ToAttributes() ?? new ModelLinetype.Attributes();
