@@ -397,9 +397,9 @@ Public Class GalapagosObjectAttributes
         ' The capsule is built only once per layout. The two grips are placed where GeneGrip and
         ' FitnessGrip report, so wires and grips meet at the same points.
         If (m_capsule Is Nothing) Then
-            m_capsule = GH_Capsule.CreateCapsule(m_objectBounds, CType(9, GH_Palette), 3, 6)
+            m_capsule = GH_Capsule.CreateCapsule(m_objectBounds, GH_Palette.Transparent, 3, 6)
             m_capsule.Font = GH_FontServer.Large
-            m_capsule.TextOrientation = CType(0, GH_Orientation)
+            m_capsule.TextOrientation = GH_Orientation.horizontal_center
 
             Dim geneRec As RectangleF = GeneBox()
             Dim fitnessRec As RectangleF = FitnessBox()
