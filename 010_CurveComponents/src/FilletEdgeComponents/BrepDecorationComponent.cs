@@ -64,7 +64,7 @@ namespace FilletEdgeComponents
           continue;
 
         var bep = b.Edges[i].PointAt(param);
-        var iDom = be.GetLength(0.001);
+        var edgeLength = be.GetLength(0.001);
         var v = Vector3d.Zero;
         // The label offset points along the sum of the adjacent face normals at the edge midpoint,
         // so it sits outside the shape. For a single face this is just that face's normal.
@@ -79,9 +79,9 @@ namespace FilletEdgeComponents
         v.Unitize();
         // The leader length is a quarter of the edge length and the label sits at 0.3 of it, so
         // both scale with edge size.
-        var line = new Line(bep, bep + iDom * 0.25 * v);
+        var line = new Line(bep, bep + edgeLength * 0.25 * v);
         args.Display.DrawLine(line, clr);
-        args.Display.Draw2dText(string.Format("{0}", i), clr, bep + iDom * 0.3 * v, true, textSize);
+        args.Display.Draw2dText(string.Format("{0}", i), clr, bep + edgeLength * 0.3 * v, true, textSize);
 
         if (DrawEdgeDirection)
         {
