@@ -238,7 +238,7 @@ namespace CurveComponents
       Random random = new Random();
       for (int i = 0; i < urls.Length; i++)
       {
-        keys[i] = (double)random.NextDouble();
+        keys[i] = random.NextDouble();
       }
       // Sorting the links by random keys shuffles them into a new order each time the list is
       // built.
