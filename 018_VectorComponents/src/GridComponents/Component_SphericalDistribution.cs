@@ -73,7 +73,7 @@ namespace VectorComponents.GridComponents
             ptslst = new List<GH_Point>(N);                 
             nrmlst = new List<GH_Vector>(N);
             
-            for (int i = 0, loopTo = (int)cloud.Length - 1; i <= loopTo; i++)
+            for (int i = 0, loopTo = cloud.Length - 1; i <= loopTo; i++)
             {
                 Point3d pt = new Point3d(center.X + r * cloud[i].x, center.Y + r * cloud[i].y, center.Z + r * cloud[i].z);
                 
