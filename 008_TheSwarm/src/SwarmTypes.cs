@@ -105,10 +105,10 @@ namespace TheSwarm
 
         return true;
       }
-      catch (Exception x_x)
+      catch (Exception ex)
       {
         // Failures are only logged to the console; callers see false.
-        System.Console.WriteLine(string.Format("Exception in DBaseRecord.SaveToCache(): {0}", x_x.Message));
+        System.Console.WriteLine(string.Format("Exception in DBaseRecord.SaveToCache(): {0}", ex.Message));
         return false;
       }
     }
@@ -154,9 +154,9 @@ namespace TheSwarm
 
         return true;
       }
-      catch (Exception x_x)
+      catch (Exception ex)
       {
-        System.Console.WriteLine(string.Format("Exception in DBaseRecord.ReaderFromCache(); {0}", x_x.Message));
+        System.Console.WriteLine(string.Format("Exception in DBaseRecord.ReaderFromCache(); {0}", ex.Message));
         return false;
       }
     }
