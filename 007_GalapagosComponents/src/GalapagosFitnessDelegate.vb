@@ -98,13 +98,13 @@ Public Class GalapagosFitnessDelegate
       Dim go As GHK.IGH_DocumentObject = m_genotype(j)
 
       If TypeOf go Is GHKS.GH_NumberSlider Then
-        Dim gd As GHKS.GH_NumberSlider = CType(go, GHKS.GH_NumberSlider)
+        Dim slider As GHKS.GH_NumberSlider = CType(go, GHKS.GH_NumberSlider)
         ' Events are muted while the value is written, and ExpireSolution(False) only expires the
         ' object, so the model is solved once after all genes are in.
-        gd.Slider.RaiseEvents = False
-        gd.TickValue = genome(i).Value
-        gd.ExpireSolution(False)
-        gd.Slider.RaiseEvents = True
+        slider.Slider.RaiseEvents = False
+        slider.TickValue = genome(i).Value
+        slider.ExpireSolution(False)
+        slider.Slider.RaiseEvents = True
 
         i += 1 : j += 1 'A single gene value advances i, and j.
       ElseIf TypeOf go Is GalapagosGeneListObject Then
