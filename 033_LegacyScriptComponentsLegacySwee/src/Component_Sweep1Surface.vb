@@ -67,17 +67,17 @@ Public Class Component_Sweep1Surface
       shape_curves.Add(crv)
 
       Dim proj As Double
-      Dim ptA As Double
-      Dim ptB As Double
+      Dim tSection As Double
+      Dim tRail As Double
       Dim pings As Integer
-      CurveCPCP_Simple(crv, poly_rail, ptA, ptB, proj, pings)
+      CurveCPCP_Simple(crv, poly_rail, tSection, tRail, proj, pings)
       ' Warn above 20 rounds, well below the cap of 100.
       If pings > 20 Then
         AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, (pings & " iterations were required to find the section/rail cp param"))
       End If
       ' One rail parameter is appended per kept section, so m_rail_params stays index-aligned with
       ' shape_curves; skipped sections add neither.
-      sw1args.m_rail_params.Append(ptB)
+      sw1args.m_rail_params.Append(tRail)
 
     Next
 
