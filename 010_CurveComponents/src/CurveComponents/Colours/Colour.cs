@@ -547,11 +547,11 @@ namespace CurveComponents.Colours
             }
 
             // Scale to an arbitrary grey range.
-            r *= 100d;
+            r *= YRange;
             // Scaling to 100 makes white land on Y = 100, which matches YRange and the X and Z
             // ranges used by the Lab conversion.
-            g *= 100d;
-            b *= 100d;
+            g *= YRange;
+            b *= YRange;
 
             // Observed by 2 degree observer using D65 illuminant.
             x = r * 0.4124d + g * 0.3576d + b * 0.1805d;
