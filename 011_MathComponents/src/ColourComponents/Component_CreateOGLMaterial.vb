@@ -60,7 +60,7 @@ Public Class Component_CreateOGLMaterial
         If Not DA.GetData(4, IntGloss) Then Return
 
         'Re-map the Gloss to [0,1]
-        Gloss = CDbl(IntGloss / 100.0)
+        Gloss = IntGloss / 100.0
 
         ' Shine is read as a percentage, so 50 becomes 0.5. Values below 0 or above 100 clamp to 0
         ' or 1, so 150 gives 1.

@@ -93,7 +93,7 @@ Namespace DomainComponents
 
       For index_inputs As Integer = 0 To values.Count - 1
 
-        pv = (CDbl(values(index_inputs)) - src.T0) * srcMapLength
+        pv = (values(index_inputs) - src.T0) * srcMapLength
 
         values(index_inputs) = trg.T0 + (pv * trgMapLength)
 
