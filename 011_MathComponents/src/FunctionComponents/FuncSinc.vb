@@ -62,15 +62,13 @@ Public Class FuncSinc
     Dim x As Double = Func_Num(p.X)
     Dim y As Double = Func_Num(p.Y)
     Dim z As Double = Func_Num(p.Z)
-    Dim q As New Point3d(x, y, z)
-    Return q
+    Return New Point3d(x, y, z)
   End Function
   Protected Overrides Function Func_Vec(ByVal p As Vector3d) As Object
     Dim x As Double = Func_Num(p.X)
     Dim y As Double = Func_Num(p.Y)
     Dim z As Double = Func_Num(p.Z)
-    Dim q As New Vector3d(x, y, z)
-    Return q
+    Return New Vector3d(x, y, z)
   End Function
 
   ''' <summary>
@@ -79,8 +77,7 @@ Public Class FuncSinc
   Protected Overrides Function Func_Dom(ByVal x As Interval) As Object
     Dim u As Double = Func_Num(x.T0)
     Dim v As Double = Func_Num(x.T1)
-    Dim i As New Interval(u, v)
-    Return i
+    Return New Interval(u, v)
   End Function
 #End Region
 

@@ -54,12 +54,10 @@ Namespace FunctionComponents
     End Function
 
     Protected Overrides Function Func_Pt(ByVal p As Point3d) As Object
-      Dim q As New Point3d(-p.X, -p.Y, -p.Z)
-      Return q
+      Return New Point3d(-p.X, -p.Y, -p.Z)
     End Function
     Protected Overrides Function Func_Vec(ByVal p As Vector3d) As Object
-      Dim q As New Vector3d(-(p.X), -(p.Y), -(p.Z))
-      Return q
+      Return New Vector3d(-(p.X), -(p.Y), -(p.Z))
     End Function
 
     ''' <summary>
@@ -132,12 +130,10 @@ Namespace FunctionComponents
     End Function
 
     Protected Overrides Function Func_Pt(ByVal p As Point3d) As Object
-      Dim q As New Point3d(Math.Abs(p.X), Math.Abs(p.Y), Math.Abs(p.Z))
-      Return q
+      Return New Point3d(Math.Abs(p.X), Math.Abs(p.Y), Math.Abs(p.Z))
     End Function
     Protected Overrides Function Func_Vec(ByVal p As Vector3d) As Object
-      Dim q As New Vector3d(Math.Abs(p.X), Math.Abs(p.Y), Math.Abs(p.Z))
-      Return q
+      Return New Vector3d(Math.Abs(p.X), Math.Abs(p.Y), Math.Abs(p.Z))
     End Function
 
     ''' <summary>
@@ -226,15 +222,13 @@ Namespace FunctionComponents
       Dim x As Double = Func_Num(p.X)
       Dim y As Double = Func_Num(p.Y)
       Dim z As Double = Func_Num(p.Z)
-      Dim q As New Point3d(x, y, z)
-      Return q
+      Return New Point3d(x, y, z)
     End Function
     Protected Overrides Function Func_Vec(ByVal p As Vector3d) As Object
       Dim x As Double = Func_Num(p.X)
       Dim y As Double = Func_Num(p.Y)
       Dim z As Double = Func_Num(p.Z)
-      Dim q As New Vector3d(x, y, z)
-      Return q
+      Return New Vector3d(x, y, z)
     End Function
 
     ''' <summary>
@@ -244,8 +238,7 @@ Namespace FunctionComponents
     Protected Overrides Function Func_Dom(ByVal x As Interval) As Object
       Dim u As Double = Func_Num(x.T0)
       Dim v As Double = Func_Num(x.T1)
-      Dim j As New Interval(u, v)
-      Return j
+      Return New Interval(u, v)
     End Function
 
 #End Region

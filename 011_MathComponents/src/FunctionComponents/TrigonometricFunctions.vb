@@ -71,15 +71,13 @@ Namespace FunctionComponents
       Dim x As Double = Math.Cos(p.X)
       Dim y As Double = Math.Cos(p.Y)
       Dim z As Double = Math.Cos(p.Z)
-      Dim q As New Point3d(x, y, z)
-      Return q
+      Return New Point3d(x, y, z)
     End Function
     Protected Overrides Function Func_Vec(ByVal p As Vector3d) As Object
       Dim x As Double = Math.Cos(p.X)
       Dim y As Double = Math.Cos(p.Y)
       Dim z As Double = Math.Cos(p.Z)
-      Dim q As New Vector3d(x, y, z)
-      Return q
+      Return New Vector3d(x, y, z)
     End Function
 
     ''' <summary>
@@ -89,8 +87,7 @@ Namespace FunctionComponents
     Protected Overrides Function Func_Dom(ByVal x As Interval) As Object
       Dim u As Double = Math.Cos(x.T0)
       Dim v As Double = Math.Cos(x.T1)
-      Dim i As New Interval(u, v)
-      Return i
+      Return New Interval(u, v)
     End Function
 
 #End Region
@@ -150,15 +147,13 @@ Namespace FunctionComponents
       Dim x As Double = Math.Tan(p.X)
       Dim y As Double = Math.Tan(p.Y)
       Dim z As Double = Math.Tan(p.Z)
-      Dim q As New Point3d(x, y, z)
-      Return q
+      Return New Point3d(x, y, z)
     End Function
     Protected Overrides Function Func_Vec(ByVal p As Vector3d) As Object
       Dim x As Double = Math.Tan(p.X)
       Dim y As Double = Math.Tan(p.Y)
       Dim z As Double = Math.Tan(p.Z)
-      Dim q As New Vector3d(x, y, z)
-      Return q
+      Return New Vector3d(x, y, z)
     End Function
 
     ''' <summary>
@@ -168,8 +163,7 @@ Namespace FunctionComponents
     Protected Overrides Function Func_Dom(ByVal x As Interval) As Object
       Dim u As Double = Math.Tan(x.T0)
       Dim v As Double = Math.Tan(x.T1)
-      Dim i As New Interval(u, v)
-      Return i
+      Return New Interval(u, v)
     End Function
 
 #End Region
@@ -245,22 +239,19 @@ Namespace FunctionComponents
       Dim x As Double = Func_Num(p.X)
       Dim y As Double = Func_Num(p.Y)
       Dim z As Double = Func_Num(p.Z)
-      Dim q As New Point3d(x, y, z)
-      Return q
+      Return New Point3d(x, y, z)
     End Function
     Protected Overrides Function Func_Vec(ByVal p As Vector3d) As Object
       Dim x As Double = Func_Num(p.X)
       Dim y As Double = Func_Num(p.Y)
       Dim z As Double = Func_Num(p.Z)
-      Dim q As New Vector3d(x, y, z)
-      Return q
+      Return New Vector3d(x, y, z)
     End Function
 
     Protected Overrides Function Func_Dom(ByVal x As Interval) As Object
       Dim u As Double = Func_Num(x.T0)
       Dim v As Double = Func_Num(x.T1)
-      Dim i As New Interval(u, v)
-      Return i
+      Return New Interval(u, v)
     End Function
 
 #End Region
@@ -328,22 +319,19 @@ Namespace FunctionComponents
       Dim x As Double = Func_Num(p.X)
       Dim y As Double = Func_Num(p.Y)
       Dim z As Double = Func_Num(p.Z)
-      Dim q As New Point3d(x, y, z)
-      Return q
+      Return New Point3d(x, y, z)
     End Function
     Protected Overrides Function Func_Vec(ByVal p As Vector3d) As Object
       Dim x As Double = Func_Num(p.X)
       Dim y As Double = Func_Num(p.Y)
       Dim z As Double = Func_Num(p.Z)
-      Dim q As New Vector3d(x, y, z)
-      Return q
+      Return New Vector3d(x, y, z)
     End Function
 
     Protected Overrides Function Func_Dom(ByVal x As Interval) As Object
       Dim u As Double = Func_Num(x.T0)
       Dim v As Double = Func_Num(x.T1)
-      Dim i As New Interval(u, v)
-      Return i
+      Return New Interval(u, v)
     End Function
 
 #End Region
@@ -408,15 +396,13 @@ Namespace FunctionComponents
       Dim x As Double = Func_Num(p.X)
       Dim y As Double = Func_Num(p.Y)
       Dim z As Double = Func_Num(p.Z)
-      Dim q As New Point3d(x, y, z)
-      Return q
+      Return New Point3d(x, y, z)
     End Function
     Protected Overrides Function Func_Vec(ByVal p As Vector3d) As Object
       Dim x As Double = Func_Num(p.X)
       Dim y As Double = Func_Num(p.Y)
       Dim z As Double = Func_Num(p.Z)
-      Dim q As New Vector3d(x, y, z)
-      Return q
+      Return New Vector3d(x, y, z)
     End Function
 
     ''' <summary>
@@ -426,8 +412,7 @@ Namespace FunctionComponents
     Protected Overrides Function Func_Dom(ByVal x As Interval) As Object
       Dim u As Double = Func_Num(x.T0)
       Dim v As Double = Func_Num(x.T1)
-      Dim i As New Interval(u, v)
-      Return i
+      Return New Interval(u, v)
     End Function
 
 #End Region
