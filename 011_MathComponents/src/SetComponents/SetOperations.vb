@@ -81,9 +81,7 @@ Public Class Component_CreateSet : Inherits GH_Component
     ''' </summary>
     Public Overrides ReadOnly Property ComponentGuid() As System.Guid
         Get
-            Dim guid_ As System.Guid
-            guid_ = New System.Guid("{2CB4BF85-A282-464c-B42C-8E735D2A0A74}")
-            Return guid_
+            Return New System.Guid("{2CB4BF85-A282-464c-B42C-8E735D2A0A74}")
         End Get
     End Property
 
@@ -164,9 +162,7 @@ Public Class Component_SetUnion : Inherits GH_Component
 
     Public Overrides ReadOnly Property ComponentGuid() As System.Guid
         Get
-            Dim guid_ As System.Guid
-            guid_ = New System.Guid("{AB34845D-4AB9-4ff4-8870-EEDD0C5594CB}")
-            Return guid_
+            Return New System.Guid("{AB34845D-4AB9-4ff4-8870-EEDD0C5594CB}")
         End Get
     End Property
 
@@ -254,9 +250,7 @@ Public Class Component_SetIntersection : Inherits GH_Component
 
     Public Overrides ReadOnly Property ComponentGuid() As System.Guid
         Get
-            Dim guid_ As System.Guid
-            guid_ = New System.Guid("{8A55F680-CF53-4634-A486-B828DE92B71D}")
-            Return guid_
+            Return New System.Guid("{8A55F680-CF53-4634-A486-B828DE92B71D}")
         End Get
     End Property
 
@@ -343,9 +337,7 @@ Public Class Component_SetDifference : Inherits GH_Component
 
     Public Overrides ReadOnly Property ComponentGuid() As System.Guid
         Get
-            Dim guid_ As System.Guid
-            guid_ = New System.Guid("{E3B1A10C-4D49-4140-B8E6-0B5732A26C31}")
-            Return guid_
+            Return New System.Guid("{E3B1A10C-4D49-4140-B8E6-0B5732A26C31}")
         End Get
     End Property
 
@@ -436,9 +428,7 @@ Public Class Component_SetSymmetricDifference : Inherits GH_Component
 
     Public Overrides ReadOnly Property ComponentGuid() As System.Guid
         Get
-            Dim guid_ As System.Guid
-            guid_ = New System.Guid("{D2461702-3164-4894-8C10-ED1FC4B52965}")
-            Return guid_
+            Return New System.Guid("{D2461702-3164-4894-8C10-ED1FC4B52965}")
         End Get
     End Property
 
@@ -540,9 +530,7 @@ Public Class Component_IsSubset : Inherits GH_Component
 
     Public Overrides ReadOnly Property ComponentGuid() As System.Guid
         Get
-            Dim guid_ As System.Guid
-            guid_ = New System.Guid("{4CFC0BB0-0745-4772-A520-39F9BF3D99BC}")
-            Return guid_
+            Return New System.Guid("{4CFC0BB0-0745-4772-A520-39F9BF3D99BC}")
         End Get
     End Property
 
@@ -628,9 +616,7 @@ Public Class Component_IsDisjoint : Inherits GH_Component
 
     Public Overrides ReadOnly Property ComponentGuid() As System.Guid
         Get
-            Dim guid_ As System.Guid
-            guid_ = New System.Guid("{81800098-1060-4e2b-80D4-17F835CC825F}")
-            Return guid_
+            Return New System.Guid("{81800098-1060-4e2b-80D4-17F835CC825F}")
         End Get
     End Property
 
@@ -715,9 +701,7 @@ Public Class Component_SetCarthesianProduct : Inherits GH_Component
 
     Public Overrides ReadOnly Property ComponentGuid() As System.Guid
         Get
-            Dim guid_ As System.Guid
-            guid_ = New System.Guid("{DEFFAF1E-270A-4c15-A693-9216B68AFD4A}")
-            Return guid_
+            Return New System.Guid("{DEFFAF1E-270A-4c15-A693-9216B68AFD4A}")
         End Get
     End Property
 
@@ -809,9 +793,7 @@ Public Class Component_SetTripleMajority : Inherits GH_Component
 
     Public Overrides ReadOnly Property ComponentGuid() As System.Guid
         Get
-            Dim guid_ As System.Guid
-            guid_ = New System.Guid("{D4136A7B-7422-4660-9404-640474BD2725}")
-            Return guid_
+            Return New System.Guid("{D4136A7B-7422-4660-9404-640474BD2725}")
         End Get
     End Property
 
