@@ -54,8 +54,7 @@ Namespace SurfaceComponents.SurfaceComponents
             Get
                 ' Grasshopper identifies this component in saved documents by this GUID. Changing
                 ' it breaks every file that references it.
-                Dim tmp As New Guid("{9D375779-649D-49f1-BAAF-04560A51CD3D}")
-                Return tmp
+                Return New Guid("{9D375779-649D-49f1-BAAF-04560A51CD3D}")
             End Get
         End Property
 
@@ -140,8 +139,7 @@ Namespace SurfaceComponents.SurfaceComponents
 
         Public Overrides ReadOnly Property ComponentGuid() As Guid
             Get
-                Dim tmp As New Guid("{6AA8DA2E-6F25-4585-8B37-AA44609BEB46}")
-                Return tmp
+                Return New Guid("{6AA8DA2E-6F25-4585-8B37-AA44609BEB46}")
             End Get
         End Property
 
@@ -253,8 +251,7 @@ Namespace SurfaceComponents.SurfaceComponents
 
         Public Overrides ReadOnly Property ComponentGuid() As Guid
             Get
-                Dim tmp As New Guid("{87DF35C8-6E1D-4e2a-821A-7C1066714409}")
-                Return tmp
+                Return New Guid("{87DF35C8-6E1D-4e2a-821A-7C1066714409}")
             End Get
         End Property
 
@@ -295,8 +292,7 @@ Namespace SurfaceComponents.SurfaceComponents
         Public Overrides ReadOnly Property ComponentGuid() As Guid
             Get
                 ' Saved documents find this component by this GUID, so it must stay fixed.
-                Dim tmp As New Guid("{0BB3D234-9097-45db-9998-621639C87D3B}")
-                Return tmp
+                Return New Guid("{0BB3D234-9097-45db-9998-621639C87D3B}")
             End Get
         End Property
 
@@ -455,8 +451,7 @@ Namespace SurfaceComponents.SurfaceComponents
 
         Public Overrides ReadOnly Property ComponentGuid() As Guid
             Get
-                Dim tmp As New Guid("{28061AAE-04FB-4cb5-AC45-16F3B66BC0A4}")
-                Return tmp
+                Return New Guid("{28061AAE-04FB-4cb5-AC45-16F3B66BC0A4}")
             End Get
         End Property
 
@@ -517,8 +512,7 @@ Namespace SurfaceComponents.SurfaceComponents
         Public Overrides ReadOnly Property ComponentGuid() As Guid
             Get
                 ' Saved documents find this component by this GUID, so it must stay fixed.
-                Dim tmp As New Guid("{79AA7F47-397C-4d3f-9761-AAF421BB7F5F}")
-                Return tmp
+                Return New Guid("{79AA7F47-397C-4d3f-9761-AAF421BB7F5F}")
             End Get
         End Property
 
@@ -570,8 +564,7 @@ Namespace SurfaceComponents.SurfaceComponents
 
         Public Overrides ReadOnly Property ComponentGuid() As Guid
             Get
-                Dim tmp As New Guid("{9AEF6EB4-98C3-4b0e-B875-1A7CB1BB1038}")
-                Return tmp
+                Return New Guid("{9AEF6EB4-98C3-4b0e-B875-1A7CB1BB1038}")
             End Get
         End Property
 
