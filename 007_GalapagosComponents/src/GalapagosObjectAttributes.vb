@@ -178,16 +178,14 @@ Public Class GalapagosObjectAttributes
     Public ReadOnly Property GeneGrip As PointF
         Get
             Dim rec As RectangleF = GeneBox()
-            Dim pt As New PointF(m_objectBounds.X, rec.Y + 0.5F * rec.Height)
-            Return pt
+            Return New PointF(m_objectBounds.X, rec.Y + 0.5F * rec.Height)
         End Get
     End Property
 
     Public ReadOnly Property FitnessGrip As PointF
         Get
             Dim rec As RectangleF = FitnessBox()
-            Dim pt As New PointF(rec.X + 0.5F * rec.Width, m_objectBounds.Bottom)
-            Return pt
+            Return New PointF(rec.X + 0.5F * rec.Width, m_objectBounds.Bottom)
         End Get
     End Property
 
