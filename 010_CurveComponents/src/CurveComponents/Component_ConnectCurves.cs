@@ -36,11 +36,11 @@ namespace CurveComponents
         {
             // Get input
             List<Curve> crvs = new List<Curve>();
-            int flag = 2;
+            int continuity = 2;
             bool loop = true;
             double bulge = 1.0;
             if (!DA.GetDataList(0, crvs)) return;
-            if (!DA.GetData(1, ref flag)) return;
+            if (!DA.GetData(1, ref continuity)) return;
             if (!DA.GetData(2, ref loop)) return;
             if (!DA.GetData(3, ref bulge)) return;
 
@@ -56,21 +56,21 @@ namespace CurveComponents
                 return;
             }
 
-            if (flag < 0)
+            if (continuity < 0)
             {
                 this.AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Invalid continuity, G0 assumed");
-                flag = 0;
+                continuity = 0;
             }
-            else if (flag > 2)
+            else if (continuity > 2)
             {
                 this.AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Invalid continuity, G2 assumed");
-                flag = 2;
+                continuity = 2;
             }
 
             var bc = BlendContinuity.Position;
-            if (flag == 0) bc = BlendContinuity.Position;
-            if (flag == 1) bc = BlendContinuity.Tangency;
-            if (flag == 2) bc = BlendContinuity.Curvature;
+            if (continuity == 0) bc = BlendContinuity.Position;
+            if (continuity == 1) bc = BlendContinuity.Tangency;
+            if (continuity == 2) bc = BlendContinuity.Curvature;
 
             // Remove any curves that are not usable.
             for (int i = crvs.Count - 1; i >= 0; i--)

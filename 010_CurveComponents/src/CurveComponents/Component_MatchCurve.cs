@@ -52,28 +52,28 @@ namespace CurveComponents
             Curve crvA = null, crvB = null;
             // Set to -1 first, but the inputs have defaults so reading them normally overwrites
             // this.
-            int flag = -1, end = -1;
+            int continuity = -1, end = -1;
             if (!DA.GetData(0, ref crvA)) return;
             if (!DA.GetData(1, ref crvB)) return;
-            if (!DA.GetData(2, ref flag)) return;
+            if (!DA.GetData(2, ref continuity)) return;
             if (!DA.GetData(3, ref end)) return;
 
-            //Check con: flag
-            if (flag < 0)
+            //Check con: continuity
+            if (continuity < 0)
             {
                 this.AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Invalid continuity, G0 assumed");
-                flag = 0;
+                continuity = 0;
             }
-            else if (flag > 2)
+            else if (continuity > 2)
             {
                 this.AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Invalid continuity, G2 assumed");
-                flag = 2;
+                continuity = 2;
             }
 
             var bc = BlendContinuity.Position;
-            if (flag == 0) bc = BlendContinuity.Position;
-            if (flag == 1) bc = BlendContinuity.Tangency;
-            if (flag == 2) bc = BlendContinuity.Curvature;
+            if (continuity == 0) bc = BlendContinuity.Position;
+            if (continuity == 1) bc = BlendContinuity.Tangency;
+            if (continuity == 2) bc = BlendContinuity.Curvature;
 
             //Check conditions, end
             if (end < 0)
