@@ -49,29 +49,29 @@ Public Class Component_Average
             ' complex, 7 only complex, 5 point or vector, 6 only vector, and 4 only colour. Other
             ' codes clear nothing.
             Select Case Values(i).QC_Type
-                Case 0, 1, 2
+                Case GH_QuickCastType.bool, GH_QuickCastType.int, GH_QuickCastType.num
                     arePt = False
                     areVec = False
                     areCol = False
 
-                Case 7
+                Case GH_QuickCastType.complex
                     areNum = False
                     arePt = False
                     areVec = False
                     areCol = False
 
-                Case 5
+                Case GH_QuickCastType.pt
                     areNum = False
                     areCpx = False
                     areCol = False
 
-                Case 6
+                Case GH_QuickCastType.vec
                     areNum = False
                     areCpx = False
                     arePt = False
                     areCol = False
 
-                Case 4
+                Case GH_QuickCastType.col
                     areNum = False
                     areCpx = False
                     arePt = False

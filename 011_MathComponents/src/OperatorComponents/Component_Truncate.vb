@@ -56,9 +56,9 @@ Public Class Component_Truncate
             ' Codes 0 and 1 keep both flags, 2 rules out the integer path, 3 is parsed from text,
             ' and anything else fails both.
             Select Case Values(i).QC_Type
-                Case 0, 1 : GoTo NextI
-                Case 2 : aryInts = False
-                Case 3
+                Case GH_QuickCastType.bool, GH_QuickCastType.int : GoTo NextI
+                Case GH_QuickCastType.num : aryInts = False
+                Case GH_QuickCastType.text
                     ' Text is parsed as an expression. An integer or double result replaces the
                     ' item and is classified again through IdentifyI; any other result fails both
                     ' kinds.
