@@ -171,7 +171,7 @@ namespace IOComponents.Rhinoceros.UserText
                                 // argument, and the formula uses its single-argument form.
                                 // Enum.IsDefined above has already let 255 through, so it reaches
                                 // this branch rather than the error.
-                                if (units.BaseSystem == Rhino.UnitSystem.None || (int)units.BaseSystem == 255)
+                                if (units.BaseSystem == Rhino.UnitSystem.None || units.BaseSystem == Rhino.UnitSystem.Unset)
                                 {
                                     DA.SetData(0, String.Format("%<Area(\"{0}\")>%", id));
                                 }
@@ -303,7 +303,7 @@ namespace IOComponents.Rhinoceros.UserText
                         var id = obj.Id;
                         if (units != null)
                         {
-                            if (units.BaseSystem == Rhino.UnitSystem.None || (int)units.BaseSystem == 255)
+                            if (units.BaseSystem == Rhino.UnitSystem.None || units.BaseSystem == Rhino.UnitSystem.Unset)
                             {
                                 DA.SetData(0, String.Format("%<CurveLength(\"{0}\")>%", id));
                             }
@@ -615,7 +615,7 @@ namespace IOComponents.Rhinoceros.UserText
                             var id = obj.Id;
                             if (units != null)
                             {
-                                if (units.BaseSystem == Rhino.UnitSystem.None || (int)units.BaseSystem == 255)
+                                if (units.BaseSystem == Rhino.UnitSystem.None || units.BaseSystem == Rhino.UnitSystem.Unset)
                                 {
                                     DA.SetData(0, String.Format("%<Volume(\"{0}\",\"{1}\")>%", id, open ? "True" : "False"));
                                 }
