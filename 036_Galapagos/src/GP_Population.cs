@@ -136,8 +136,8 @@ namespace Galapagos.Solvers {
 					// calculate fitness standard deviation
 					double deviation = 0.0; for (int i = 0; i < this.Count; ++i) {
 						if (!this[i].FitnessDefined) continue;
-						double sqr = stats.AverageFitness - this[i].FitnessInternal;
-						deviation += sqr * sqr;
+						double difference = stats.AverageFitness - this[i].FitnessInternal;
+						deviation += difference * difference;
 					}
 					// This is the population deviation, dividing by n rather than n-1. Example:
 					// fitnesses 1 and 3 give an average of 2 and a deviation of sqrt((1+1)/2) = 1.
