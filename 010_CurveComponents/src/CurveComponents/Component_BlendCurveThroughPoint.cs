@@ -47,11 +47,11 @@ namespace CurveComponents
             // Retrieve input parameters
             Curve crvA = null, crvB = null;
             Point3d pt = Point3d.Unset;
-            int iFlag = 2;
+            int continuity = 2;
             if (!DA.GetData(0, ref crvA)) return;
             if (!DA.GetData(1, ref crvB)) return;
             if (!DA.GetData(2, ref pt)) return;
-            if (!DA.GetData(3, ref iFlag)) return;
+            if (!DA.GetData(3, ref continuity)) return;
 
             // Check if point is valid
             if (!pt.IsValid)
@@ -61,20 +61,20 @@ namespace CurveComponents
             }
 
             // Check if continuity value is valid
-            if (iFlag < 1)
+            if (continuity < 1)
             {
                 this.AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Invalid continuity, G1 assumed");
-                iFlag = 1;
+                continuity = 1;
             }
-            else if (iFlag > 2)
+            else if (continuity > 2)
             {
                 this.AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "Invalid continuity, G2 assumed");
-                iFlag = 2;
+                continuity = 2;
             }
 
             var c = BlendContinuity.Curvature;
-            if (iFlag == 1) c = BlendContinuity.Tangency;
-            if (iFlag == 2) c = BlendContinuity.Curvature;
+            if (continuity == 1) c = BlendContinuity.Tangency;
+            if (continuity == 2) c = BlendContinuity.Curvature;
 
             //Rolling guess
             double factor = double.NaN;
