@@ -8,7 +8,7 @@ using Xunit;
 
 namespace Tests
 {
-  /// <summary>Developer and test commands of part 003 (second half of the group), run from the host's command registry.</summary>
+  /// <summary>Developer and test commands of part 003 (enclosing triangles, planar meshes, convex hulls, integral curves, shrink wrap, the continuity corpus, gradient hatches, polar arrays, package manager switches), run from the host's command registry.</summary>
   [Collection("Host commands")]
   public class CommandsDeveloperGroupBTests
   {

@@ -4,7 +4,7 @@ using Xunit;
 
 namespace Tests
 {
-  /// <summary>Developer commands of part 003 (third batch of the group), run from the host's command registry.</summary>
+  /// <summary>Developer commands of part 003 (arc blends, object snap toggles, weighted mass properties, centring, linetype usage, parallel views, drag strength, top-row buttons), run from the host's command registry.</summary>
   [Collection("Host commands")]
   public class CommandsDeveloperGroupCTests
   {

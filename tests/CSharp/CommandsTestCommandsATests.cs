@@ -7,7 +7,7 @@ using Xunit;
 
 namespace Tests
 {
-  /// <summary>Test commands of part 003 (Commands/TestCommands, first batch), run from the host's command registry.</summary>
+  /// <summary>Test commands of part 003 (Commands/TestCommands: the Eto example, clipping plane manager, selection filter, custom view form, curve inflation, linetype selection, draft mesh, curve continuity, crash window), run from the host's command registry.</summary>
   [Collection("Host commands")]
   public class CommandsTestCommandsATests
   {

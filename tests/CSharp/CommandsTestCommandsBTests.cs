@@ -7,7 +7,7 @@ using Xunit;
 
 namespace Tests
 {
-  /// <summary>Test commands of part 003 (second batch of the TestCommands folder, with the src/ root leftovers), run from the host's command registry.</summary>
+  /// <summary>Test commands of part 003 (Commands/TestCommands and the test commands at the root of src/), run from the host's command registry.</summary>
   [Collection("Host commands")]
   public class CommandsTestCommandsBTests
   {

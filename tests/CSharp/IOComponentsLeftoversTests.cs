@@ -9,7 +9,7 @@ using static Tests.ComponentDocument;
 namespace Tests
 {
   /// <summary>
-  /// The last model components of part 032 (IOComponents.gha): annotation styles and their units,
+  /// Model components of part 032 (IOComponents.gha): annotation styles and their units,
   /// centre marks, leaders, clipping participation, object render materials, texture images and
   /// the unit system's name rule, mesh sections, content details and the data output file, placed
   /// in a document and solved.

@@ -6,7 +6,7 @@ Imports Grasshopper.Kernel.Types
 Imports Rhino.Geometry
 
 ''' <summary>
-''' The last kernel pieces of part 005: the planar convex hull and Voronoi solvers, the 3D spatial
+''' Kernel pieces of part 005: the planar convex hull and Voronoi solvers, the 3D spatial
 ''' tree with its filters, the colour sphere's shaded surface, and the folders command of the plug-in.
 ''' </summary>
 Public Class KernelLeftoversTests
