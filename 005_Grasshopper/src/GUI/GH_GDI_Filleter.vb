@@ -33,19 +33,19 @@ Namespace Grasshopper.GUI
         ' Indices wrap around so the polygon is closed. With 4 corners, corner 0 uses neighbours 3
         ' and 1, and corner 3 uses 2 and 0.
         Dim prev As Integer = i - 1
-        Dim nximl As Integer = i + 1
+        Dim nxt As Integer = i + 1
         If i = 0 Then prev = corners.Length - 1
-        If i = corners.Length - 1 Then nximl = 0
+        If i = corners.Length - 1 Then nxt = 0
 
         ' When Ortho_Fillet_Segment returns False the corner is left sharp: a line runs from the
         ' corner itself to the middle of the next edge.
-        If Ortho_Fillet_Segment(corners(prev), corners(i), corners(nximl), radius, rectangle, angle1, angle2) Then
+        If Ortho_Fillet_Segment(corners(prev), corners(i), corners(nxt), radius, rectangle, angle1, angle2) Then
           ' Within a figure GraphicsPath joins each new segment to the end of the previous one,
           ' which fills the gaps between arcs and half edges.
           p.AddArc(rectangle, angle1, angle2)
         Else
           ' Half-edge line: corner (0,0) with next corner (10,0) gives a line to (5,0).
-          p.AddLine(CType(corners(i), PointF), New PointF(0.5F * (corners(i).X + corners(nximl).X), 0.5F * (corners(i).Y + corners(nximl).Y)))
+          p.AddLine(CType(corners(i), PointF), New PointF(0.5F * (corners(i).X + corners(nxt).X), 0.5F * (corners(i).Y + corners(nxt).Y)))
         End If
 
       Next
@@ -71,14 +71,14 @@ Namespace Grasshopper.GUI
       For i As Integer = 0 To corners.Length - 1
 
         Dim prev As Integer = i - 1
-        Dim nximl As Integer = i + 1
+        Dim nxt As Integer = i + 1
         If i = 0 Then prev = corners.Length - 1
-        If i = corners.Length - 1 Then nximl = 0
+        If i = corners.Length - 1 Then nxt = 0
 
-        If Ortho_Fillet_Segment(corners(prev), corners(i), corners(nximl), radius, rectangle, angle1, angle2) Then
+        If Ortho_Fillet_Segment(corners(prev), corners(i), corners(nxt), radius, rectangle, angle1, angle2) Then
           p.AddArc(rectangle, angle1, angle2)
         Else
-          p.AddLine(corners(i), New PointF(0.5F * (corners(i).X + corners(nximl).X), 0.5F * (corners(i).Y + corners(nximl).Y)))
+          p.AddLine(corners(i), New PointF(0.5F * (corners(i).X + corners(nxt).X), 0.5F * (corners(i).Y + corners(nxt).Y)))
         End If
 
       Next
@@ -103,15 +103,15 @@ Namespace Grasshopper.GUI
       For i As Integer = 0 To corners.Length - 1
 
         Dim prev As Integer = i - 1
-        Dim nximl As Integer = i + 1
+        Dim nxt As Integer = i + 1
         If i = 0 Then prev = corners.Length - 1
-        If i = corners.Length - 1 Then nximl = 0
+        If i = corners.Length - 1 Then nxt = 0
 
         ' radii is indexed per corner, so it must hold at least corners.Length entries.
-        If Ortho_Fillet_Segment(corners(prev), corners(i), corners(nximl), radii(i), rectangle, angle1, angle2) Then
+        If Ortho_Fillet_Segment(corners(prev), corners(i), corners(nxt), radii(i), rectangle, angle1, angle2) Then
           p.AddArc(rectangle, angle1, angle2)
         Else
-          p.AddLine(CType(corners(i), PointF), New PointF(0.5F * (corners(i).X + corners(nximl).X), 0.5F * (corners(i).Y + corners(nximl).Y)))
+          p.AddLine(CType(corners(i), PointF), New PointF(0.5F * (corners(i).X + corners(nxt).X), 0.5F * (corners(i).Y + corners(nxt).Y)))
         End If
 
       Next
@@ -136,16 +136,16 @@ Namespace Grasshopper.GUI
       For i As Integer = 0 To corners.Length - 1
 
         Dim prev As Integer = i - 1
-        Dim nximl As Integer = i + 1
+        Dim nxt As Integer = i + 1
         If i = 0 Then prev = corners.Length - 1
-        If i = corners.Length - 1 Then nximl = 0
+        If i = corners.Length - 1 Then nxt = 0
 
         ' Uses the same segment routine as Orthogonal_Fillet, so for the same corners and radius
         ' the outline is identical.
-        If Ortho_Fillet_Segment(corners(prev), corners(i), corners(nximl), radius, rectangle, angle1, angle2) Then
+        If Ortho_Fillet_Segment(corners(prev), corners(i), corners(nxt), radius, rectangle, angle1, angle2) Then
           p.AddArc(rectangle, angle1, angle2)
         Else
-          p.AddLine(CType(corners(i), PointF), New PointF(0.5F * (corners(i).X + corners(nximl).X), 0.5F * (corners(i).Y + corners(nximl).Y)))
+          p.AddLine(CType(corners(i), PointF), New PointF(0.5F * (corners(i).X + corners(nxt).X), 0.5F * (corners(i).Y + corners(nxt).Y)))
         End If
 
       Next
@@ -170,14 +170,14 @@ Namespace Grasshopper.GUI
       For i As Integer = 0 To corners.Length - 1
 
         Dim prev As Integer = i - 1
-        Dim nximl As Integer = i + 1
+        Dim nxt As Integer = i + 1
         If i = 0 Then prev = corners.Length - 1
-        If i = corners.Length - 1 Then nximl = 0
+        If i = corners.Length - 1 Then nxt = 0
 
-        If Ortho_Fillet_Segment(corners(prev), corners(i), corners(nximl), radius, rectangle, angle1, angle2) Then
+        If Ortho_Fillet_Segment(corners(prev), corners(i), corners(nxt), radius, rectangle, angle1, angle2) Then
           p.AddArc(rectangle, angle1, angle2)
         Else
-          p.AddLine(corners(i), New PointF(0.5F * (corners(i).X + corners(nximl).X), 0.5F * (corners(i).Y + corners(nximl).Y)))
+          p.AddLine(corners(i), New PointF(0.5F * (corners(i).X + corners(nxt).X), 0.5F * (corners(i).Y + corners(nxt).Y)))
         End If
 
       Next
