@@ -46,14 +46,14 @@ Namespace Grasshopper.GUI.Layout
     ''' </summary>
     Public Shared Function Vertical_ByPosition(area As Rectangle, stack As List(Of Rectangle), expand As Boolean) As List(Of Rectangle)
       Dim itm(stack.Count - 1) As Integer
-      Dim vky(stack.Count - 1) As Integer
+      Dim keys(stack.Count - 1) As Integer
       Dim layout As New List(Of Rectangle)(stack.Count)
       For i As Integer = 0 To stack.Count - 1
         itm(i) = i
-        vky(i) = stack.Item(i).Y
+        keys(i) = stack.Item(i).Y
         layout.Add(stack.Item(i))
       Next
-      Array.Sort(vky, itm)
+      Array.Sort(keys, itm)
       Dim top As Integer = area.Top
       For i As Integer = 0 To stack.Count - 1
         Dim ix As Integer = itm(i)
@@ -101,14 +101,14 @@ Namespace Grasshopper.GUI.Layout
 
     Public Shared Function Horizontal_ByPosition(area As Rectangle, stack As List(Of Rectangle), expand As Boolean) As List(Of Rectangle)
       Dim itm(stack.Count - 1) As Integer
-      Dim vky(stack.Count - 1) As Integer
+      Dim keys(stack.Count - 1) As Integer
       Dim layout As New List(Of Rectangle)(stack.Count)
       For i As Integer = 0 To stack.Count - 1
         itm(i) = i
-        vky(i) = stack.Item(i).X
+        keys(i) = stack.Item(i).X
         layout.Add(stack.Item(i))
       Next
-      Array.Sort(vky, itm)
+      Array.Sort(keys, itm)
       Dim left As Integer = area.Left
       For i As Integer = 0 To stack.Count - 1
         Dim ix As Integer = itm(i)
