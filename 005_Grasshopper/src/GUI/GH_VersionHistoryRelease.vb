@@ -223,10 +223,10 @@ Public Partial Class GH_VersionHistoryRelease
         Dim text_bnd As Rectangle = head
         text_bnd.Inflate(-5, 0)
 
-        Dim brushbrush As New SolidBrush(fill_col)
-        graphics.FillRectangle(brushbrush, bnd) : brushbrush.Dispose()
-        brushbrush = New SolidBrush(head_col)
-        graphics.FillRectangle(brushbrush, head) : brushbrush.Dispose()
+        Dim brush As New SolidBrush(fill_col)
+        graphics.FillRectangle(brush, bnd) : brush.Dispose()
+        brush = New SolidBrush(head_col)
+        graphics.FillRectangle(brush, head) : brush.Dispose()
         Dim pen As New Pen(bord_col)
         graphics.DrawRectangle(pen, bnd) : pen.Dispose()
 
