@@ -802,19 +802,19 @@ Partial Public Class GH_QuickImageEditor
     ' previous move.
     Dim pivVecStart As Double = Math.Atan2(m_drag.Point3d.Y - pivot.Y, m_drag.Point3d.X - pivot.X)
     Dim pivVecCurrent As Double = Math.Atan2(target.Y - pivot.Y, target.X - pivot.X)
-    Dim pivo As Double = 180.0 * (pivVecCurrent - pivVecStart) / Math.PI
+    Dim angle As Double = 180.0 * (pivVecCurrent - pivVecStart) / Math.PI
     ' Wraps the angle into [-180, 180] so that crossing the Atan2 branch cut gives a small step
     ' rather than a near-full turn.
-    If (pivo > 180.0) Then pivo -= 360.0 Else If (pivo < -180.0) Then pivo += 360.0
+    If (angle > 180.0) Then angle -= 360.0 Else If (angle < -180.0) Then angle += 360.0
 
-    Dim trix As Double = target.X - m_drag.Point3d.X
-    Dim triy As Double = target.Y - m_drag.Point3d.Y
+    Dim dx As Double = target.X - m_drag.Point3d.X
+    Dim dy As Double = target.Y - m_drag.Point3d.Y
 
     Dim dist As Double = pivot.DistanceTo(m_drag.Point3d)
 
     ' Grabbing within 20 px of the centre gives a pure translation.
     If (dist < 20.0) Then
-      pivo = 0.0
+      angle = 0.0
     Else
       ' Scales the rotation by the square of the grab distance over the half-diagonal. For
       ' example, with a half-diagonal of 100 and a grab 50 px from the centre, the factor is 0.25,
@@ -822,11 +822,11 @@ Partial Public Class GH_QuickImageEditor
       ' in the border band beyond a corner gives more. The 0.1 floor avoids dividing by zero on a
       ' collapsed frame.
       dist = dist * dist / Math.Max(0.1, pivRad * pivRad)
-      pivo *= dist
+      angle *= dist
     End If
 
-    Dim xformTranslate = Transform.Translation(trix, triy, 0.0)
-    Dim xformRotate = Transform.Rotation(RhinoMath.ToRadians(pivo), target)
+    Dim xformTranslate = Transform.Translation(dx, dy, 0.0)
+    Dim xformRotate = Transform.Rotation(RhinoMath.ToRadians(angle), target)
 
     ' Translates first and then rotates about the mouse point, so the grabbed spot stays under the
     ' cursor.
