@@ -98,12 +98,12 @@ Namespace Grasshopper.Rhinoceros.Display
       ''' an empty string when none are set.
       ''' </summary>
       Public Overrides Function ToDetails() As String
-        Dim things As List(Of String) = New List(Of String)()
-        If PaperHeight IsNot Nothing Then things.Add($"Height = {GH_Format.FormatDouble(PaperHeight.Value)}")
-        If PaperWidth IsNot Nothing Then things.Add($"Width = {GH_Format.FormatDouble(PaperWidth.Value)}")
-        If Units IsNot Nothing Then things.Add($"Units = {If(Units Is Nothing, String.Empty, Units.Value.Name)}")
+        Dim details As List(Of String) = New List(Of String)()
+        If PaperHeight IsNot Nothing Then details.Add($"Height = {GH_Format.FormatDouble(PaperHeight.Value)}")
+        If PaperWidth IsNot Nothing Then details.Add($"Width = {GH_Format.FormatDouble(PaperWidth.Value)}")
+        If Units IsNot Nothing Then details.Add($"Units = {If(Units Is Nothing, String.Empty, Units.Value.Name)}")
 
-        Dim result As IEnumerable(Of String) = things.Where(Function(x) Not String.IsNullOrWhiteSpace(x)).Select(Function(x) "  " + x)
+        Dim result As IEnumerable(Of String) = details.Where(Function(x) Not String.IsNullOrWhiteSpace(x)).Select(Function(x) "  " + x)
         Return String.Join(Environment.NewLine, result)
       End Function
 

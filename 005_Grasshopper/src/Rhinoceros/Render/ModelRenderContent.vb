@@ -151,8 +151,8 @@ Namespace Grasshopper.Rhinoceros.Render
             Public Overrides Function ToDetails() As String
                 Dim items As List(Of String) = New List(Of String)()
 
-                Dim slurp As IEnumerable(Of String) = items.Where(Function(x) Not (String.IsNullOrWhiteSpace(x))).Select(Function(x) "  " & x)
-                Return String.Join(Environment.NewLine, slurp)
+                Dim lines As IEnumerable(Of String) = items.Where(Function(x) Not (String.IsNullOrWhiteSpace(x))).Select(Function(x) "  " & x)
+                Return String.Join(Environment.NewLine, lines)
             End Function
             Protected Friend Sub New()
 
