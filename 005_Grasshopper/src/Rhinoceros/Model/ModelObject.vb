@@ -73,12 +73,12 @@ Namespace Grasshopper.Rhinoceros.Model
 
     Public ReadOnly Property ObjectType As ObjectType
       Get
-        Dim ghy As IGH_GeometricGoo = Attribs.Geometry
-        If ghy Is Nothing Then Return ObjectType.None
+        Dim geo As IGH_GeometricGoo = Attribs.Geometry
+        If geo Is Nothing Then Return ObjectType.None
 
         ' Matching is on the exact runtime type, so an unlisted subclass falls to the Else branch.
         ' Only annotations are matched by base type.
-        Select Case ghy.GetType()
+        Select Case geo.GetType()
           Case GetType(GH_Point)
             Return ObjectType.Point
           Case GetType(GH_PointCloud)
@@ -111,7 +111,7 @@ Namespace Grasshopper.Rhinoceros.Model
           Case GetType(GH_ClippingPlane)
             Return ObjectType.ClipPlane
           Case Else
-            If TypeOf ghy Is GH_AnnotationBase Then Return ObjectType.Annotation
+            If TypeOf geo Is GH_AnnotationBase Then Return ObjectType.Annotation
             Return ObjectType.Phantom
         End Select
       End Get
@@ -2450,10 +2450,10 @@ Namespace Grasshopper.Rhinoceros.Model
                 Else
                   ' The light is added under the located id, so later pushes find the same light.
                   l.Id = locateId
-                  Dim lsix = context.Target.Lights.Add(l, context.Attributes)
-                  If lsix < 0 Then Return context.Error("Failed to add")
+                  Dim lightIndex = context.Target.Lights.Add(l, context.Attributes)
+                  If lightIndex < 0 Then Return context.Error("Failed to add")
 
-                  light = context.Target.Lights(lsix)
+                  light = context.Target.Lights(lightIndex)
                   locateId = light.Id
 
                   SubTrackContent(light, context.TrackingId)
