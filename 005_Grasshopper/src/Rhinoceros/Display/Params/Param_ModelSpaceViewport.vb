@@ -162,15 +162,15 @@ Namespace Grasshopper.Rhinoceros.Display.Params
 
         If TypeOf view Is ModelDetailViewport Then
           ' If the detail object or its page can't be found, the entry is left unselected.
-          Dim drp As DetailViewObject = TryCast(rhinoDoc.Objects.FindId(If(view.Id, Guid.Empty)), DetailViewObject)
+          Dim detail As DetailViewObject = TryCast(rhinoDoc.Objects.FindId(If(view.Id, Guid.Empty)), DetailViewObject)
           Dim page As RhinoView = Nothing
 
-          If drp IsNot Nothing Then
+          If detail IsNot Nothing Then
             ' The detail's ViewportId gives the page it lies on, and the page name is part of the
             ' item's identity.
-            page = rhinoDoc.Views.Find(drp.Attributes.ViewportId)
+            page = rhinoDoc.Views.Find(detail.Attributes.ViewportId)
             If page IsNot Nothing Then
-              listBox.SelectedItems.Add(New ViewportItem With {.ModelSpaceViewport = view, .Name = drp.DescriptiveTitle, .Page = page.MainViewport.Name})
+              listBox.SelectedItems.Add(New ViewportItem With {.ModelSpaceViewport = view, .Name = detail.DescriptiveTitle, .Page = page.MainViewport.Name})
             End If
           End If
 
