@@ -776,13 +776,13 @@ Namespace Grasshopper.GUI
       ' SmoothingMode is left at None on g after the call.
       g.SmoothingMode = SmoothingMode.None
 
-      Dim polps = New PointF(5) {}
-      polps(0) = New PointF(rec.Left, rec.Top)
-      polps(1) = New PointF(rec.Right, rec.Top)
-      polps(2) = New PointF(rec.Right, rec.Bottom - Global_Proc.UiAdjust((scale * 5.0F)))
-      polps(3) = New PointF(rec.Right - Global_Proc.UiAdjust((scale * 5.0F)), rec.Bottom)
-      polps(4) = New PointF(rec.Left, rec.Bottom)
-      polps(5) = polps(0)
+      Dim polygon = New PointF(5) {}
+      polygon(0) = New PointF(rec.Left, rec.Top)
+      polygon(1) = New PointF(rec.Right, rec.Top)
+      polygon(2) = New PointF(rec.Right, rec.Bottom - Global_Proc.UiAdjust((scale * 5.0F)))
+      polygon(3) = New PointF(rec.Right - Global_Proc.UiAdjust((scale * 5.0F)), rec.Bottom)
+      polygon(4) = New PointF(rec.Left, rec.Bottom)
+      polygon(5) = polygon(0)
 
       ' The pens are centred on the border and clipped to rec, so only their inner halves show: a
       ' white band with a black edge over it. The black triangle fills the cut corner at the
@@ -791,9 +791,9 @@ Namespace Grasshopper.GUI
       Dim edge As Pen = New Pen(System.Drawing.Color.Black, Global_Proc.UiAdjust((scale * 2.0F)))
       Dim cachedClip As GraphicsState = g.Save
       g.SetClip(rec)
-      g.DrawPolygon(upper, polps)
-      g.FillPolygon(Brushes.Black, New PointF() {polps(2), polps(3), New Drawing.Point(rec.Right, rec.Bottom)})
-      g.DrawPolygon(edge, polps)
+      g.DrawPolygon(upper, polygon)
+      g.FillPolygon(Brushes.Black, New PointF() {polygon(2), polygon(3), New Drawing.Point(rec.Right, rec.Bottom)})
+      g.DrawPolygon(edge, polygon)
       g.Restore(cachedClip)
       upper.Dispose()
       edge.Dispose()

@@ -373,8 +373,8 @@ Namespace Grasshopper.GUI.Base
             If m_type = GH_SliderAccuracy.Float Then
               ' Adds a third sample near the minimum, rounded to the current digits, so the
               ' measured width also covers a value with decimals.
-              Dim dummy As Double = Math.Round(dbl + (1000 / 375), m_digits) 'Roll a dice.
-              tokens.Add(FormatGripText(m_mask, m_type, m_digits, dummy))
+              Dim sample As Double = Math.Round(dbl + (1000 / 375), m_digits) 'Roll a dice.
+              tokens.Add(FormatGripText(m_mask, m_type, m_digits, sample))
             End If
             m_gripWidth = 0
 
