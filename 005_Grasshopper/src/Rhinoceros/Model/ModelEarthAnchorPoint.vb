@@ -268,8 +268,7 @@ Namespace Grasshopper.Rhinoceros.Model
         ' Only the fixed id resolves; any other id yields Nothing.
         If reference.ContentId <> ModelEarthAnchorPoint.Default.Id Then Return Nothing
         Dim target As Rhino.DocObjects.EarthAnchorPoint = reference.Document.EarthAnchorPoint
-        Dim content As New ModelEarthAnchorPoint(target)
-        Return content
+        Return New ModelEarthAnchorPoint(target)
       End Function
       Protected Overrides Function SubPushContent(ByVal modelContent As ModelEarthAnchorPoint, ByVal context As PushContentContext, <Out> ByRef externalId As String) As Boolean
         Dim find As Boolean = context.Permisions.HasFlag(PushContentPermissions.Find)

@@ -478,8 +478,7 @@ Namespace Grasshopper.Rhinoceros.Render
           End If
           ' The vector points from the sky toward the ground. Without North, azimuth 0 and
           ' altitude 0 give (0,-1,0), and altitude 90 gives (0,0,-1).
-          Dim sunvector = New Vector3d(-Math.Cos(altitudeAngle) * Math.Sin(azimuthAngle), -Math.Cos(altitudeAngle) * Math.Cos(azimuthAngle), -Math.Sin(altitudeAngle))
-          Return sunvector
+          Return New Vector3d(-Math.Cos(altitudeAngle) * Math.Sin(azimuthAngle), -Math.Cos(altitudeAngle) * Math.Cos(azimuthAngle), -Math.Sin(altitudeAngle))
         End Get
         Set
           ' Nothing clears both angles together, so the pair never ends up half set.
