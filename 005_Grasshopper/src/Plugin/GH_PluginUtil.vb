@@ -323,7 +323,7 @@ Public NotInheritable Class GH_PluginUtil
       Dim filePath As String = ofd.FileName
       ' The output goes next to the input as "<name>_parsed.txt". File.WriteAllText overwrites any
       ' existing file.
-      Dim oth As String = Path.GetDirectoryName(filePath) & "\" & Path.GetFileNameWithoutExtension(filePath) & "_parsed.txt"
+      Dim outputPath As String = Path.GetDirectoryName(filePath) & "\" & Path.GetFileNameWithoutExtension(filePath) & "_parsed.txt"
 
       Dim lines As String() = File.ReadAllLines(filePath)
       Dim dict As New System.Collections.Generic.SortedDictionary(Of String, System.Collections.Generic.List(Of String))()
@@ -408,7 +408,7 @@ Public NotInheritable Class GH_PluginUtil
         allLines.AppendLine(String.Format("{0};{1}", pair.Key.Trim(), System.String.Join(";", pair.Value)))
       Next
 
-      File.WriteAllText(oth, allLines.ToString())
+      File.WriteAllText(outputPath, allLines.ToString())
 
     End If
 
