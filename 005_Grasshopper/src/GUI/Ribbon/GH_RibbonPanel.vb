@@ -498,7 +498,7 @@ Namespace Grasshopper.GUI.Ribbon
       Dim hBorder As GraphicsPath = GH_RibbonPainter.PanelInnerBorder(cReg)
       Dim oBorder As GraphicsPath = GH_RibbonPainter.PanelOuterBorder(cReg)
 
-      Dim pBrush As New Pen(Color.FromArgb(150, Owner.Owner.BackColor))
+      Dim pInner As New Pen(Color.FromArgb(150, Owner.Owner.BackColor))
       Dim pEdge As New Pen(Color.FromArgb(100, Owner.Owner.ForeColor))
 
       Dim footer As Rectangle = PanelBarRegion()
@@ -507,7 +507,7 @@ Namespace Grasshopper.GUI.Ribbon
       Dim fBrush As New LinearGradientBrush(footer, GH_GraphicsUtil.ScaleColour(Owner.Owner.BackColor, 0.2), GH_GraphicsUtil.ScaleColour(Owner.Owner.BackColor, 0.1), LinearGradientMode.Vertical)
       fBrush.WrapMode = WrapMode.TileFlipXY
 
-      g.DrawPath(pBrush, hBorder)
+      g.DrawPath(pInner, hBorder)
       ' Below 24 px of content only the outer border is filled, without a separate bar.
       If cReg.Height >= UiAdjust(24) Then
         g.FillPath(fBrush, fBorder)
@@ -516,7 +516,7 @@ Namespace Grasshopper.GUI.Ribbon
       End If
       g.DrawPath(pEdge, oBorder)
 
-      pBrush.Dispose()
+      pInner.Dispose()
       pEdge.Dispose()
       hBorder.Dispose()
       oBorder.Dispose()
