@@ -136,8 +136,8 @@ Namespace Grasshopper.Rhinoceros.Drafting
         Return value.Source
       End Operator
 
-      Public Shared Widening Operator CType(color As Double) As Value
-        Return New Value(color)
+      Public Shared Widening Operator CType(width As Double) As Value
+        Return New Value(width)
       End Operator
 
       Public Shared Widening Operator CType(value As Value) As Double

@@ -106,8 +106,8 @@ Namespace Grasshopper.Rhinoceros.Drafting
         Return value.Source
       End Operator
 
-      Public Shared Widening Operator CType(color As ModelLinetype) As Value
-        Return New Value(color)
+      Public Shared Widening Operator CType(linetype As ModelLinetype) As Value
+        Return New Value(linetype)
       End Operator
 
       Public Shared Widening Operator CType(value As Value) As ModelLinetype

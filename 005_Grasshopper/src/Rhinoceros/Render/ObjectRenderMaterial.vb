@@ -146,8 +146,8 @@ Public NotInheritable Class ObjectRenderMaterial : Inherits ModelValue
       Return value.Source
     End Operator
 
-    Public Shared Widening Operator CType(color As ModelRenderMaterial) As Value
-      Return New Value(color)
+    Public Shared Widening Operator CType(material As ModelRenderMaterial) As Value
+      Return New Value(material)
     End Operator
     Public Shared Widening Operator CType(value As Value) As ModelRenderMaterial
       Return value.Material
