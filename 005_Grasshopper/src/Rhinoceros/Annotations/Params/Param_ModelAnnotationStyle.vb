@@ -121,8 +121,8 @@ Public NotInheritable Class Param_ModelAnnotationStyle
       listBox.Items.Add(referenced)
     Next
 
-    For Each material As ModelAnnotationStyle In SelectedContent(listBox.Items.OfType(Of ModelAnnotationStyle)())
-      listBox.SelectedItems.Add(material)
+    For Each style As ModelAnnotationStyle In SelectedContent(listBox.Items.OfType(Of ModelAnnotationStyle)())
+      listBox.SelectedItems.Add(style)
     Next
 
     listBox.EndUpdate()

@@ -211,10 +211,10 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
       listBox.Items.Add(ObjectSectionStyle.ByParent)
       listBox.Items.Add(ObjectSectionStyle.BySectioner)
       Dim styles As SectionStyleTable = doc.SectionStyles
-      For Each layer As SectionStyle In styles.OrderBy(Function(x) If(x.Name, String.Empty))
+      For Each style As SectionStyle In styles.OrderBy(Function(x) If(x.Name, String.Empty))
         ' Deleted styles and styles flagged as references are not offered.
-        If Not layer.IsDeleted AndAlso Not layer.IsReference Then
-          Dim reference As New ModelSectionStyle(layer.Id)
+        If Not style.IsDeleted AndAlso Not style.IsReference Then
+          Dim reference As New ModelSectionStyle(style.Id)
           reference.PullReference(doc)
           listBox.Items.Add(New ObjectSectionStyle(CType(reference, ObjectSectionStyle.Value)))
         End If
