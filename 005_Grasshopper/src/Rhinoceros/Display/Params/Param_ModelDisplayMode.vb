@@ -89,8 +89,8 @@ Namespace Grasshopper.Rhinoceros.Display.Params
 
       listBox.BeginUpdate()
       listBox.Items.Clear()
-      Dim models = DisplayModeDescription.GetDisplayModes()
-      For Each mdm In models
+      Dim modes = DisplayModeDescription.GetDisplayModes()
+      For Each mdm In modes
         ' Only modes that can be assigned to objects are listed.
         If Not mdm.AllowObjectAssignment Then Continue For
         Dim displayMode = New ModelDisplayMode(mdm.Id)

@@ -137,16 +137,16 @@ Namespace Grasshopper.Rhinoceros.Display.Params
       For Each mode As DisplayModeDescription In modes
         ' Only display modes that allow per-object assignment are listed.
         If mode.AllowObjectAssignment Then
-          Dim material = New ModelDisplayMode(mode.Id)
-          material.PullReference(Nothing)
-          listBox.Items.Add(material)
+          Dim displayMode = New ModelDisplayMode(mode.Id)
+          displayMode.PullReference(Nothing)
+          listBox.Items.Add(displayMode)
         End If
       Next
 
       ' Reselects the entries that match the current content, so the list reflects the stored
       ' modes.
-      For Each material In SelectedContent(listBox.Items.OfType(Of ModelDisplayMode)())
-        listBox.SelectedItems.Add(material)
+      For Each displayMode In SelectedContent(listBox.Items.OfType(Of ModelDisplayMode)())
+        listBox.SelectedItems.Add(displayMode)
       Next
 
       listBox.EndUpdate()
