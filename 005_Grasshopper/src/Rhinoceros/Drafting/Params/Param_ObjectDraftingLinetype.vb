@@ -203,9 +203,9 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
 
             ' Find returns a negative index when no linetype has this name, and the user is
             ' prompted again.
-            Dim style_index As Integer = doc.Linetypes.Find(gs.StringResult())
-            If style_index >= 0 Then
-              value = New ObjectDraftingLinetype(ModelLinetype.FromIndex(doc, style_index))
+            Dim linetype_index As Integer = doc.Linetypes.Find(gs.StringResult())
+            If linetype_index >= 0 Then
+              value = New ObjectDraftingLinetype(ModelLinetype.FromIndex(doc, linetype_index))
               Return GH_GetterResult.success
             End If
 
