@@ -192,17 +192,17 @@ Public Class GH_RhAttributesEditor
     ' No picker is shown while the colour comes from the layer.
     If (chkLayerColour.Checked) Then Return
 
-    Dim moverModeMenu As New ToolStripDropDown()
-    AddHandler moverModeMenu.Closed, Sub(s, a) Me.BeginInvoke(New MethodInvoker(AddressOf moverModeMenu.Dispose))
-    Dim ctrlMoverMode As New GH_ColourPicker()
-    ctrlMoverMode.AllowNumericInput = False
-    ctrlMoverMode.Colour = m_color_override
-    ctrlMoverMode.BackColor = SystemColors.Window
-    ctrlMoverMode.Width = Global_Proc.UiAdjust(200)
-    ctrlMoverMode.Height = Global_Proc.UiAdjust(330)
-    AddHandler ctrlMoverMode.ColourChanged, AddressOf ColourPicker_ColourChanged
-    GH_DocumentObject.Menu_AppendCustomItem(moverModeMenu, ctrlMoverMode, Nothing, True, Global_Proc.UiAdjust(300), True)
-    moverModeMenu.Show(Cursor.Position)
+    Dim pickerMenu As New ToolStripDropDown()
+    AddHandler pickerMenu.Closed, Sub(s, a) Me.BeginInvoke(New MethodInvoker(AddressOf pickerMenu.Dispose))
+    Dim picker As New GH_ColourPicker()
+    picker.AllowNumericInput = False
+    picker.Colour = m_color_override
+    picker.BackColor = SystemColors.Window
+    picker.Width = Global_Proc.UiAdjust(200)
+    picker.Height = Global_Proc.UiAdjust(330)
+    AddHandler picker.ColourChanged, AddressOf ColourPicker_ColourChanged
+    GH_DocumentObject.Menu_AppendCustomItem(pickerMenu, picker, Nothing, True, Global_Proc.UiAdjust(300), True)
+    pickerMenu.Show(Cursor.Position)
   End Sub
 
   Private Sub ColourPicker_ColourChanged(sender As Object, e As GH_ColourPickerEventArgs)
