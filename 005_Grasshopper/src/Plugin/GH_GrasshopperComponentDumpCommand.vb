@@ -88,14 +88,14 @@ Public Class GH_GrasshopperComponentDumpCommand
         Next
         str_master.AppendLine("}")
 
-        Dim toolid As New GH_SimpleTextDialog
-        GH_WindowsFormUtil.CenterFormOnCursor(toolid, True)
-        toolid.txtContent.ReadOnly = True
+        Dim dialog As New GH_SimpleTextDialog
+        GH_WindowsFormUtil.CenterFormOnCursor(dialog, True)
+        dialog.txtContent.ReadOnly = True
         ' A read-only TextBox would otherwise take the grey control colour.
-        toolid.txtContent.BackColor = System.Drawing.SystemColors.Window
-        toolid.txtContent.Text = str_master.ToString
-        toolid.txtContent.DeselectAll()
-        toolid.ShowDialog(RhUtil.RhinoApp.MainWnd)
+        dialog.txtContent.BackColor = System.Drawing.SystemColors.Window
+        dialog.txtContent.Text = str_master.ToString
+        dialog.txtContent.DeselectAll()
+        dialog.ShowDialog(RhUtil.RhinoApp.MainWnd)
 
         Return IRhinoCommand.result.success
 
