@@ -153,9 +153,9 @@ Namespace Grasshopper.GUI.Canvas
     ''' Fills one pixel past every edge so no unpainted border is left.
     ''' </summary>
     Private Sub Draw_Background(ByVal G As Graphics)
-      Dim pen1 As New HatchBrush(HatchStyle.Cross, GH_GraphicsUtil.Colour_Offset(SystemColors.Control, -10), SystemColors.Control)
-      G.FillRectangle(pen1, -1, -1, Width + 2, Height + 2)
-      pen1.Dispose()
+      Dim brush As New HatchBrush(HatchStyle.Cross, GH_GraphicsUtil.Colour_Offset(SystemColors.Control, -10), SystemColors.Control)
+      G.FillRectangle(brush, -1, -1, Width + 2, Height + 2)
+      brush.Dispose()
     End Sub
 
     ''' <summary>
