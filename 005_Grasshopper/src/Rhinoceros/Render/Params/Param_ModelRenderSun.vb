@@ -242,8 +242,8 @@ Namespace Grasshopper.Rhinoceros.Render.Params
 
       ' Re-select the entries that match the current content, so the picker opens showing the
       ' present selection.
-      For Each material In SelectedContent(list.Items.OfType(Of ModelRenderTexture)())
-        list.SelectedItems.Add(material)
+      For Each texture In SelectedContent(list.Items.OfType(Of ModelRenderTexture)())
+        list.SelectedItems.Add(texture)
       Next
 
       list.EndUpdate()
