@@ -62,18 +62,18 @@ Public Class GH_ZuiZoomFrontEnd
       Dim zoom As Double = Instances.ActiveCanvas.Viewport.Zoom * 100.0F
       ' A throwaway slider with the same bounds, range and format is used only to find where the
       ' grip would sit for the current canvas zoom.
-      Dim cliface As New GH_SliderBase
-      cliface.Bounds = slider.Bounds
-      cliface.DecimalPlaces = slider.DecimalPlaces
-      cliface.Font = slider.Font
-      cliface.FormatMask = slider.FormatMask
-      cliface.GripDisplay = slider.GripDisplay
-      cliface.Maximum = slider.Maximum
-      cliface.Minimum = slider.Minimum
-      cliface.Padding = slider.Padding
-      cliface.Type = slider.Type
-      cliface.Value = Convert.ToDecimal(zoom)
-      Dim p As RectangleF = cliface.Grip
+      Dim probe As New GH_SliderBase
+      probe.Bounds = slider.Bounds
+      probe.DecimalPlaces = slider.DecimalPlaces
+      probe.Font = slider.Font
+      probe.FormatMask = slider.FormatMask
+      probe.GripDisplay = slider.GripDisplay
+      probe.Maximum = slider.Maximum
+      probe.Minimum = slider.Minimum
+      probe.Padding = slider.Padding
+      probe.Type = slider.Type
+      probe.Value = Convert.ToDecimal(zoom)
+      Dim p As RectangleF = probe.Grip
 
       Dim gx As Integer = Convert.ToInt32(p.X + 0.5 * p.Width)
       G.SmoothingMode = SmoothingMode.AntiAlias
