@@ -150,9 +150,9 @@ Namespace Grasshopper.Rhinoceros.Display.Params
 
       For Each view As RhinoPageView In rhinoDoc.Views.GetPageViews().OrderBy(Function(x) x.MainViewport.Name)
         For Each subview As DetailViewObject In view.GetDetailViews().OrderBy(Function(x) x.DescriptiveTitle)
-          Dim sub2 = New ModelDetailViewport(subview.Viewport.Id)
-          sub2.PullReference(rhinoDoc)
-          listBox.Items.Add(New ViewportItem With {.ModelSpaceViewport = sub2, .Page = view.MainViewport.Name, .Name = subview.DescriptiveTitle})
+          Dim detail = New ModelDetailViewport(subview.Viewport.Id)
+          detail.PullReference(rhinoDoc)
+          listBox.Items.Add(New ViewportItem With {.ModelSpaceViewport = detail, .Page = view.MainViewport.Name, .Name = subview.DescriptiveTitle})
         Next
       Next
 
