@@ -171,8 +171,8 @@ Namespace Grasshopper.Rhinoceros.Display
         If (attributes.Mode = ObjectMode.Locked) Then Return AsLocked
       End If
       ' On this path Hidden and Locked are always set to True or False, never left unset.
-      Dim isHidden = CBool(attributes.Mode = ObjectMode.Hidden)
-      Dim isLocked = CBool(attributes.Mode = ObjectMode.Locked)
+      Dim isHidden = (attributes.Mode = ObjectMode.Hidden)
+      Dim isLocked = (attributes.Mode = ObjectMode.Locked)
       Dim viewpr = CType(document.Views.Find(attributes.ViewportId)?.MainViewport, ModelViewport)
       Return New Attributes() With {.Hidden = isHidden, .Locked = isLocked, .Viewport = viewpr}
     End Function
