@@ -929,7 +929,7 @@ Namespace Grasshopper.Rhinoceros
           AddContent(manifest.Content, guid, reference)
         End If
       End If
-      content = CType(CType(reference, ModelContent), T)
+      content = CType(reference, T)
       Return True
     End Function
 
@@ -1005,7 +1005,7 @@ Namespace Grasshopper.Rhinoceros
       ElseIf TypeOf (reference) IsNot T Then
         Throw New InvalidCastException(String.Format("{0} is not a {1}", guid, GetType(T)))
       Else
-        content = CType(CType(reference, ModelContent), T)
+        content = CType(reference, T)
         Return True
       End If
     End Function
