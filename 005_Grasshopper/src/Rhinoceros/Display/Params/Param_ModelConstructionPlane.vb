@@ -189,11 +189,11 @@ Namespace Grasshopper.Rhinoceros.Display.Params
             listBox.Items.Clear()
             Dim doc As Rhino.RhinoDoc = Instances.ActiveRhinoDoc
             If (doc IsNot Nothing) Then
-                Dim temp As New List(Of ModelConstructionPlane)
+                Dim planes As New List(Of ModelConstructionPlane)
                 If source = 0 Then
                     ' named views
-                    For Each view In doc.NamedConstructionPlanes
-                        temp.Add(New ModelConstructionPlane(view))
+                    For Each cplane In doc.NamedConstructionPlanes
+                        planes.Add(New ModelConstructionPlane(cplane))
                     Next
                 ElseIf source = 1 Then
                     ' model views
@@ -201,16 +201,16 @@ Namespace Grasshopper.Rhinoceros.Display.Params
                         ' Only the main viewports of model views are listed here. Layout pages
                         ' come under source 2.
                         If view.MainViewport.ViewportType <> Rhino.Display.ViewportType.Model Then Continue For
-                        temp.Add(New ModelConstructionPlane(view.MainViewport.Id))
+                        planes.Add(New ModelConstructionPlane(view.MainViewport.Id))
                     Next
                 ElseIf source = 2 Then
                     ' layout views
                     For Each view In doc.Views
                         If view.MainViewport.ViewportType <> Rhino.Display.ViewportType.PageViewMainViewport Then Continue For
-                        temp.Add(New ModelConstructionPlane(view.MainViewport.Id))
+                        planes.Add(New ModelConstructionPlane(view.MainViewport.Id))
                     Next
                 End If
-                For Each item In temp.Cast(Of IGH_GeometricGoo)
+                For Each item In planes.Cast(Of IGH_GeometricGoo)
                     item.LoadGeometry()
                     Dim index As Integer = listBox.Items.Add(item)
                     ' The list holds fresh instances each time, so stored data is matched by

@@ -186,11 +186,11 @@ Namespace Grasshopper.Rhinoceros.Display.Params
             listBox.Items.Clear()
             Dim doc As Rhino.RhinoDoc = Instances.ActiveRhinoDoc
             If (doc IsNot Nothing) Then
-                Dim temp As New List(Of ModelView)
+                Dim views As New List(Of ModelView)
                 If source = 0 Then
                     ' named views
                     For Each view In doc.NamedViews
-                        temp.Add(New ModelView(view.NamedViewId))
+                        views.Add(New ModelView(view.NamedViewId))
                     Next
                 ElseIf source = 1 Then
                     ' model views
@@ -198,16 +198,16 @@ Namespace Grasshopper.Rhinoceros.Display.Params
                         If view.MainViewport.ViewportType <> Rhino.Display.ViewportType.Model Then Continue For
                         ' Only main viewports of model views are listed. Layout pages come under
                         ' source 2.
-                        temp.Add(New ModelView(view.MainViewport.Id))
+                        views.Add(New ModelView(view.MainViewport.Id))
                     Next
                 ElseIf source = 2 Then
                     ' layout views
                     For Each view In doc.Views
                         If view.MainViewport.ViewportType <> Rhino.Display.ViewportType.PageViewMainViewport Then Continue For
-                        temp.Add(New ModelView(view.MainViewport.Id))
+                        views.Add(New ModelView(view.MainViewport.Id))
                     Next
                 End If
-                For Each item In temp.Cast(Of IGH_GeometricGoo)
+                For Each item In views.Cast(Of IGH_GeometricGoo)
                     item.LoadGeometry()
                     Dim index As Integer = listBox.Items.Add(item)
                     ' The items are new instances, so stored views are matched by ReferenceID.
