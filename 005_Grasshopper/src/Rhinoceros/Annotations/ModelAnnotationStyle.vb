@@ -779,9 +779,9 @@ Namespace Grasshopper.Rhinoceros.Annotations
         ' (2)". An unnamed style uses "Style" as its base.
         path = If(path.IsDefaultOrEmpty, CType("Style", ModelContentName), path)
         For i = 0 To Integer.MaxValue
-          Dim _tmpName = $"{path} ({i + 1})"
-          If context.Target.DimStyles.FindName(_tmpName) Is Nothing Then
-            path = CType(_tmpName, ModelContentName)
+          Dim candidateName = $"{path} ({i + 1})"
+          If context.Target.DimStyles.FindName(candidateName) Is Nothing Then
+            path = CType(candidateName, ModelContentName)
             Exit For
           End If
         Next
