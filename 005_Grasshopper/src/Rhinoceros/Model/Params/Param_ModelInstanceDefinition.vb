@@ -153,11 +153,11 @@ Namespace Grasshopper.Rhinoceros.Model.Params
       listBox.Items.Clear()
 
       Dim doc = Instances.ActiveRhinoDoc
-      For Each instance In doc.InstanceDefinitions
+      For Each definition In doc.InstanceDefinitions
         ' Deleted definitions and reference definitions are left out of the list.
-        If Not instance.IsDeleted AndAlso Not instance.IsReference Then
-          If instance.Name(0) = "*"c Then Continue For
-          Dim p As New ModelInstanceDefinition(instance.Id)
+        If Not definition.IsDeleted AndAlso Not definition.IsReference Then
+          If definition.Name(0) = "*"c Then Continue For
+          Dim p As New ModelInstanceDefinition(definition.Id)
           ' Each entry is pulled from the document before listing, as the box shows its
           ' DisplayName.
           p.PullReference(doc)
