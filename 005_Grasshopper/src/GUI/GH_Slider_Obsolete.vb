@@ -243,7 +243,7 @@ Namespace Grasshopper.GUI
     Private m_bDragValue As Double = Double.NaN
 
     Private Sub OnDrawGrip(ByVal e As System.Windows.Forms.PaintEventArgs)
-      Dim pen_text As New SolidBrush(GripForeColor)
+      Dim brush_text As New SolidBrush(GripForeColor)
 
       Dim brush_shadow As New SolidBrush(Color.FromArgb(50, Color.Black))
 
@@ -286,14 +286,14 @@ Namespace Grasshopper.GUI
       If (Enabled) Then
         rGrip.Y = rGrip.Y + 1
         e.Graphics.TextRenderingHint = GH_TextRenderingConstants.GH_CrispText
-        e.Graphics.DrawString(text, Font, pen_text, rGrip, format)
+        e.Graphics.DrawString(text, Font, brush_text, rGrip, format)
       Else
         Dim textc As Color = BackColor
         ControlPaint.DrawStringDisabled(e.Graphics, text, Font, textc, rGrip, format)
       End If
 
       brush_shadow.Dispose()
-      pen_text.Dispose()
+      brush_text.Dispose()
       brush_grip.Dispose()
       pen_grip.Dispose()
       pen_shadow.Dispose()
