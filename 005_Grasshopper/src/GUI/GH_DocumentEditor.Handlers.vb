@@ -605,8 +605,8 @@ Namespace Grasshopper.GUI
       ' Converts percent to a zoom factor and clamps it to 0.05..50 (5% to 5000%). An entry of
       ' "2%" becomes 0.05, and the combo box is then rewritten to "5%".
       zoomPercent *= 0.01F
-      zoomPercent = Math.Max(zoomPercent, 0.05F)
-      zoomPercent = Math.Min(zoomPercent, 50.0F)
+      zoomPercent = Math.Max(zoomPercent, GH_Viewport.ZoomMinimum)
+      zoomPercent = Math.Min(zoomPercent, GH_Viewport.ZoomMaximum)
 
       ' The exact float comparison means only an unchanged factor skips the update. No tolerance
       ' is applied.

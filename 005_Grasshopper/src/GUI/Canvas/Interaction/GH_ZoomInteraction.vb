@@ -88,8 +88,8 @@ Namespace Grasshopper.GUI.Canvas.Interaction
 
       Dim fz_new As Single = _zoomOriginal * zoomnew
       ' Clamped to the range 0.05 to 50.
-      fz_new = Math.Max(fz_new, 0.05F)
-      fz_new = Math.Min(fz_new, 50.0F)
+      fz_new = Math.Max(fz_new, GH_Viewport.ZoomMinimum)
+      fz_new = Math.Min(fz_new, GH_Viewport.ZoomMaximum)
 
       ' Snaps to the default zoom inside the band around it.
       If (fz_new > GH_Viewport.ZoomDefaultLower) AndAlso (fz_new < GH_Viewport.ZoomDefaultUpper) Then
