@@ -362,24 +362,24 @@ Namespace Grasshopper.Rhinoceros.Model
 #Region "Rhino.DocObjects.EarthAnchorPoint Compatibility"
       Public Property Latitude As Double?
         Get
-          Return If(Not _LatitudeAngle Is Nothing, _LatitudeAngle * 180.0, Nothing)
+          Return If(Not _LatitudeAngle Is Nothing, _LatitudeAngle * Trigonometry.Degrees, Nothing)
         End Get
         Set(ByVal value As Double?)
           ' Normalised by WrapDegrees90, then stored in half-turns. The getter multiplies by 180
           ' to return degrees.
-          _LatitudeAngle = If(Not value Is Nothing, New Double?(Trigonometry.WrapDegrees90(value.Value) / 180.0), Nothing)
+          _LatitudeAngle = If(Not value Is Nothing, New Double?(Trigonometry.WrapDegrees90(value.Value) / Trigonometry.Degrees), Nothing)
         End Set
       End Property
       Friend _LatitudeAngle As Double?
 
       Public Property Longitude As Double?
         Get
-          Return If(Not _LongitudeAngle Is Nothing, _LongitudeAngle * 180.0, Nothing)
+          Return If(Not _LongitudeAngle Is Nothing, _LongitudeAngle * Trigonometry.Degrees, Nothing)
         End Get
         Set(ByVal value As Double?)
           ' Going through sine and cosine wraps any angle into one turn. For example, 270° becomes
           ' 1.5 half-turns, sin gives -1 and cos gives 0, so it reads back as -90°.
-          _LongitudeAngle = If(Not value Is Nothing, New Double?(Trigonometry.Atan2Pi(Trigonometry.SinPi(value.Value / 180.0), Trigonometry.CosPi(value.Value / 180.0))), Nothing)
+          _LongitudeAngle = If(Not value Is Nothing, New Double?(Trigonometry.Atan2Pi(Trigonometry.SinPi(value.Value / Trigonometry.Degrees), Trigonometry.CosPi(value.Value / Trigonometry.Degrees))), Nothing)
         End Set
       End Property
       Friend _LongitudeAngle As Double?
