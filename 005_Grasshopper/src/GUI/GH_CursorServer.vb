@@ -108,7 +108,7 @@ Public NotInheritable Class GH_CursorServer
     name = name.ToUpperInvariant
     ' Unknown names fall back to Cursors.Default, so AttachCursor still returns True for them.
     If Not m_cursors.ContainsKey(name) Then Return Cursors.Default
-    Return CType(m_cursors(name), Windows.Forms.Cursor)
+    Return m_cursors(name)
   End Function
 
   ''' <summary>
