@@ -477,7 +477,7 @@ Public NotInheritable Class ModelPageViewport : Inherits ModelViewport
               Dim plane As ConstructionPlane = viewport.GetConstructionPlane
               ' The current plane is the base of the conversion. The plane is written only when it
               ' differs, to avoid a needless change.
-              Dim construction_plane = CType(modelContent.ConstructionPlane, ModelConstructionPlane).ToConstructionPlane(viewport.GetConstructionPlane)
+              Dim construction_plane = modelContent.ConstructionPlane.ToConstructionPlane(viewport.GetConstructionPlane)
               If Not ModelConstructionPlane.Equals(construction_plane, plane) Then _
                 viewport.SetConstructionPlane(construction_plane)
             End If
@@ -510,7 +510,7 @@ Public NotInheritable Class ModelPageViewport : Inherits ModelViewport
 
       ' Uses the braced GUID form, which Guid.TryParse accepts in PushReference. When no page
       ' exists this yields "{}".
-      externalId = $"{{{CType(pageView, RhinoView)?.MainViewport.Id}}}"
+      externalId = $"{{{pageView?.MainViewport.Id}}}"
 
       ' A found page counts as success even when nothing was updated.
       Return pageView IsNot Nothing

@@ -115,7 +115,7 @@ Public MustInherit Class ModelSpaceViewport : Inherits ModelViewport
     If ModelManifest.TryGetReference([document], [viewport].Id, model_space) Then Return model_space
 
     Dim detail As ModelDetailViewport = Nothing
-    If ModelManifest.TryGetReferenceOfViewport([document], [viewport], detail) Then Return DirectCast(detail, ModelSpaceViewport)
+    If ModelManifest.TryGetReferenceOfViewport([document], [viewport], detail) Then Return detail
 
     Throw New InvalidCastException($"{[viewport].Id} not found")
 
