@@ -241,11 +241,11 @@ Namespace Grasshopper.GUI
         m_t0 = System.DateTime.Now.Ticks
         ' Ticks are 100 ns, so one millisecond is 10000 ticks; the default 350 ms duration spans
         ' 3,500,000 ticks.
-        m_t1 = m_t0 + 10000L * Duration
+        m_t1 = m_t0 + TimeSpan.TicksPerMillisecond * Duration
       Else
         m_phase = GH_FadePhase.Shown
         m_t0 = System.DateTime.Now.Ticks
-        m_t1 = m_t0 + 10000L * Duration
+        m_t1 = m_t0 + TimeSpan.TicksPerMillisecond * Duration
       End If
     End Sub
 
@@ -254,11 +254,11 @@ Namespace Grasshopper.GUI
       m_blend = New Interval(FadeFactor, 0.0)
       If Not m_blend.IsSingleton Then
         m_t0 = System.DateTime.Now.Ticks
-        m_t1 = m_t0 + 10000L * Duration
+        m_t1 = m_t0 + TimeSpan.TicksPerMillisecond * Duration
       Else
         m_phase = GH_FadePhase.Hidden
         m_t0 = System.DateTime.Now.Ticks
-        m_t1 = m_t0 + 10000L * Duration
+        m_t1 = m_t0 + TimeSpan.TicksPerMillisecond * Duration
       End If
     End Sub
 
