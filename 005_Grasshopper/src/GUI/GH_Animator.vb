@@ -20,7 +20,7 @@ Namespace Grasshopper.GUI
     ''' </summary>
     Public Shared Function IntegerAnimator(ByVal A As Integer, ByVal B As Integer, ByVal duration As Integer) As GH_Animator(Of Integer)
       Dim t0 As DateTime = DateTime.UtcNow
-      Dim t1 As DateTime = t0 + New TimeSpan(CLng(10000) * duration)
+      Dim t1 As DateTime = t0 + New TimeSpan(TimeSpan.TicksPerMillisecond * duration)
       Return IntegerAnimator(A, B, t0, t1)
     End Function
     Public Shared Function IntegerAnimator(ByVal A As Integer, ByVal B As Integer, ByVal time0 As DateTime, ByVal time1 As DateTime) As GH_Animator(Of Integer)
@@ -34,7 +34,7 @@ Namespace Grasshopper.GUI
     End Function
     Public Shared Function SingleAnimator(ByVal A As Single, ByVal B As Single, ByVal duration As Integer) As GH_Animator(Of Single)
       Dim t0 As DateTime = DateTime.UtcNow
-      Dim t1 As DateTime = t0 + New TimeSpan(CLng(10000) * duration)
+      Dim t1 As DateTime = t0 + New TimeSpan(TimeSpan.TicksPerMillisecond * duration)
       Return SingleAnimator(A, B, t0, t1)
     End Function
     Public Shared Function SingleAnimator(ByVal A As Single, ByVal B As Single, ByVal time0 As DateTime, ByVal time1 As DateTime) As GH_Animator(Of Single)
@@ -48,7 +48,7 @@ Namespace Grasshopper.GUI
     End Function
     Public Shared Function DoubleAnimator(ByVal A As Double, ByVal B As Double, ByVal duration As Integer) As GH_Animator(Of Double)
       Dim t0 As DateTime = DateTime.UtcNow
-      Dim t1 As DateTime = t0 + New TimeSpan(CLng(10000) * duration)
+      Dim t1 As DateTime = t0 + New TimeSpan(TimeSpan.TicksPerMillisecond * duration)
       Return DoubleAnimator(A, B, t0, t1)
     End Function
     Public Shared Function DoubleAnimator(ByVal A As Double, ByVal B As Double, ByVal time0 As DateTime, ByVal time1 As DateTime) As GH_Animator(Of Double)
@@ -62,7 +62,7 @@ Namespace Grasshopper.GUI
     End Function
     Public Shared Function DecimalAnimator(ByVal A As Decimal, ByVal B As Decimal, ByVal duration As Integer) As GH_Animator(Of Decimal)
       Dim t0 As DateTime = DateTime.UtcNow
-      Dim t1 As DateTime = t0 + New TimeSpan(CLng(10000) * duration)
+      Dim t1 As DateTime = t0 + New TimeSpan(TimeSpan.TicksPerMillisecond * duration)
       Return DecimalAnimator(A, B, t0, t1)
     End Function
     Public Shared Function DecimalAnimator(ByVal A As Decimal, ByVal B As Decimal, ByVal time0 As DateTime, ByVal time1 As DateTime) As GH_Animator(Of Decimal)
@@ -76,7 +76,7 @@ Namespace Grasshopper.GUI
     End Function
     Public Shared Function PointAnimator(ByVal A As Point, ByVal B As Point, ByVal duration As Integer) As GH_Animator(Of Point)
       Dim t0 As DateTime = DateTime.UtcNow
-      Dim t1 As DateTime = t0 + New TimeSpan(CLng(10000) * duration)
+      Dim t1 As DateTime = t0 + New TimeSpan(TimeSpan.TicksPerMillisecond * duration)
       Return PointAnimator(A, B, t0, t1)
     End Function
     Public Shared Function PointAnimator(ByVal A As Point, ByVal B As Point, ByVal time0 As DateTime, ByVal time1 As DateTime) As GH_Animator(Of Point)
@@ -90,7 +90,7 @@ Namespace Grasshopper.GUI
     End Function
     Public Shared Function PointFAnimator(ByVal A As PointF, ByVal B As PointF, ByVal duration As Integer) As GH_Animator(Of PointF)
       Dim t0 As DateTime = DateTime.UtcNow
-      Dim t1 As DateTime = t0 + New TimeSpan(CLng(10000) * duration)
+      Dim t1 As DateTime = t0 + New TimeSpan(TimeSpan.TicksPerMillisecond * duration)
       Return PointFAnimator(A, B, t0, t1)
     End Function
     Public Shared Function PointFAnimator(ByVal A As PointF, ByVal B As PointF, ByVal time0 As DateTime, ByVal time1 As DateTime) As GH_Animator(Of PointF)
@@ -104,7 +104,7 @@ Namespace Grasshopper.GUI
     End Function
     Public Shared Function RectangleAnimator(ByVal A As Rectangle, ByVal B As Rectangle, ByVal duration As Integer) As GH_Animator(Of Rectangle)
       Dim t0 As DateTime = DateTime.UtcNow
-      Dim t1 As DateTime = t0 + New TimeSpan(CLng(10000) * duration)
+      Dim t1 As DateTime = t0 + New TimeSpan(TimeSpan.TicksPerMillisecond * duration)
       Return RectangleAnimator(A, B, t0, t1)
     End Function
     Public Shared Function RectangleAnimator(ByVal A As Rectangle, ByVal B As Rectangle, ByVal time0 As DateTime, ByVal time1 As DateTime) As GH_Animator(Of Rectangle)
@@ -118,7 +118,7 @@ Namespace Grasshopper.GUI
     End Function
     Public Shared Function RectangleFAnimator(ByVal A As RectangleF, ByVal B As RectangleF, ByVal duration As Integer) As GH_Animator(Of RectangleF)
       Dim t0 As DateTime = DateTime.UtcNow
-      Dim t1 As DateTime = t0 + New TimeSpan(CLng(10000) * duration)
+      Dim t1 As DateTime = t0 + New TimeSpan(TimeSpan.TicksPerMillisecond * duration)
       Return RectangleFAnimator(A, B, t0, t1)
     End Function
     Public Shared Function RectangleFAnimator(ByVal A As RectangleF, ByVal B As RectangleF, ByVal time0 As DateTime, ByVal time1 As DateTime) As GH_Animator(Of RectangleF)
@@ -247,7 +247,7 @@ Namespace Grasshopper.GUI
     Public Sub AdjustAnimation(ByVal newTarget As T, ByVal duration As Integer)
       If duration < 0 Then duration = 0
       Dim t0 As DateTime = DateTime.UtcNow
-      Dim t1 As DateTime = t0 + New TimeSpan(CLng(10000) * duration)
+      Dim t1 As DateTime = t0 + New TimeSpan(TimeSpan.TicksPerMillisecond * duration)
       AdjustAnimation(newTarget, t0, t1)
     End Sub
     Public Sub AdjustAnimation(ByVal newTarget As T, ByVal newStartTime As DateTime, ByVal newEndTime As DateTime)

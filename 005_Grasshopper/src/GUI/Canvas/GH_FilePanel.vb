@@ -260,8 +260,8 @@ Public Class GH_FilePanel
     Dim t0 As DateTime = DateTime.UtcNow
     ' start and duration are in milliseconds, at 10000 ticks each. For example, start 50 and
     ' duration 200 run the move from t0+50 ms to t0+250 ms.
-    Dim d0 As DateTime = t0 + New TimeSpan(10000L * start)
-    Dim d1 As DateTime = t0 + New TimeSpan(10000L * start + 10000L * duration)
+    Dim d0 As DateTime = t0 + New TimeSpan(TimeSpan.TicksPerMillisecond * start)
+    Dim d1 As DateTime = t0 + New TimeSpan(TimeSpan.TicksPerMillisecond * start + TimeSpan.TicksPerMillisecond * duration)
 
     Me.m_locationTween.AdjustAnimation(point, d0, d1)
 
