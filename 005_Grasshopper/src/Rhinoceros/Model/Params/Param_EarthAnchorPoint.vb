@@ -63,7 +63,7 @@ Namespace Grasshopper.Rhinoceros.Model.Params
         ' A separator is added only when no warning or error messages are present.
         If RuntimeMessages(GH_RuntimeMessageLevel.Warning).Count = 0 AndAlso
           RuntimeMessages(GH_RuntimeMessageLevel.[Error]).Count = 0 Then GH_DocumentObject.Menu_AppendSeparator(menu)
-        Dim item1 As New Windows.Forms.ToolStripMenuItem("Set Earth coordinates by city")
+        Dim cityItem As New Windows.Forms.ToolStripMenuItem("Set Earth coordinates by city")
         ' Sizes scale with the UI. At a scale of 1.5 the list is 375 by 225 pixels.
         Dim listBox As New Windows.Forms.ListBox With {
             .DisplayMember = "Name",
@@ -74,8 +74,8 @@ Namespace Grasshopper.Rhinoceros.Model.Params
         }
         AddHandler listBox.SelectedIndexChanged, AddressOf ListBox_SelectedIndexChanged
         ' The list box is embedded in the submenu of "Set Earth coordinates by city".
-        GH_DocumentObject.Menu_AppendCustomItem(item1.DropDown, listBox, Nothing, True, CInt(250.0F * GUI.GH_GraphicsUtil.UiScale), True)
-        menu.Items.Add(item1)
+        GH_DocumentObject.Menu_AppendCustomItem(cityItem.DropDown, listBox, Nothing, True, CInt(250.0F * GUI.GH_GraphicsUtil.UiScale), True)
+        menu.Items.Add(cityItem)
         RefreshList(listBox)
         Dim text As String, click As EventHandler, enabled As Boolean
         text = $"Set Earth coordinates manually" : click = AddressOf Menu_SetCoordManually : enabled = SourceCount = 0
@@ -150,10 +150,10 @@ Namespace Grasshopper.Rhinoceros.Model.Params
                         ' 90 and "33.9 S" gives -33.9.
                         newLatitude = Rhino.RhinoMath.Clamp(d, -90, 90)
                         If rc < str.Length Then
-                          Dim str2 As String = str.Substring(rc)
-                          str2 = str2.Trim()
-                          If str2.Length > 0 Then
-                            Select Case str2.Substring(0, 1)
+                          Dim remainder As String = str.Substring(rc)
+                          remainder = remainder.Trim()
+                          If remainder.Length > 0 Then
+                            Select Case remainder.Substring(0, 1)
                               Case "N", "n" : Exit Select
                               Case "S", "s"
                                 ' S negates only positive values, so "-33.9 S" stays -33.9.
@@ -190,10 +190,10 @@ Namespace Grasshopper.Rhinoceros.Model.Params
                         ' negating positive values.
                         newLongitude = Rhino.RhinoMath.Clamp(d, -180, 180)
                         If rc < str.Length Then
-                          Dim str2 As String = str.Substring(rc)
-                          str2 = str2.Trim()
-                          If str2.Length > 0 Then
-                            Select Case str2.Substring(0, 1)
+                          Dim remainder As String = str.Substring(rc)
+                          remainder = remainder.Trim()
+                          If remainder.Length > 0 Then
+                            Select Case remainder.Substring(0, 1)
                               Case "E", "e" : Exit Select
                               Case "W", "w"
                                 If newLongitude > 0 Then newLongitude = -newLongitude
