@@ -262,8 +262,8 @@ Namespace Grasshopper.Rhinoceros.Params
     ''' with no data at all.
     ''' </summary>
     Protected Sub Menu_SingleStringValueKeyDown(sender As GH_MenuTextBox, e As KeyEventArgs)
-      Dim keys1 As Keys = e.KeyCode
-      Select Case keys1
+      Dim key As Keys = e.KeyCode
+      Select Case key
         Case Keys.Return
           e.Handled = True
           PersistentData.Clear()
