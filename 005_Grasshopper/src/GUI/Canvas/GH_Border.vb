@@ -234,11 +234,11 @@ Public Class GH_ResizeBorder
     width = Math.Max(width, Me.m_limit_min.Width)
     width = Math.Min(width, Me.m_limit_max.Width)
 
-    Dim height1 = Math.Min(Math.Max(height, Me.m_limit_min.Height), Me.m_limit_max.Height)
+    Dim clampedHeight = Math.Min(Math.Max(height, Me.m_limit_min.Height), Me.m_limit_max.Height)
     ' A zero initial width or height makes the factor infinite or NaN. Single division raises no
     ' exception.
     Dim fx = width / Me.m_initial_shape.Width
-    Dim fy = height1 / Me.m_initial_shape.Height
+    Dim fy = clampedHeight / Me.m_initial_shape.Height
 
 
     Dim s_pt1 As PointF = New PointF(Me.m_initial_shape.Left, Me.m_initial_shape.Top)
