@@ -441,21 +441,21 @@ Namespace Grasshopper.Rhinoceros.Render
 
                         If action.HasFlag(Grasshopper.Rhinoceros.ModelContentEnabler.TrackingAction.Audit) Then
                             ' backward compatibility for the old runtime tracking key
-                            Dim f4 As Field = fieldDictionary.GetField("gh-tracking-key")
+                            Dim legacyField As Field = fieldDictionary.GetField("gh-tracking-key")
 
                             ' The legacy field is rewritten under the current key and then
                             ' removed, so the conversion runs once per content.
-                            If f4 IsNot Nothing Then
-                                Dim text As String = TryCast(f4.ValueAsObject(), String)
+                            If legacyField IsNot Nothing Then
+                                Dim text As String = TryCast(legacyField.ValueAsObject(), String)
 
                                 SubTrackContent(content, Grasshopper.Rhinoceros.ModelContentEnabler.TrackInfo.AuditString(text))
                                 fieldDictionary.RemoveField("gh-tracking-key")
                             Else
-                                Dim f3 As Field = fieldDictionary.GetField(Grasshopper.Rhinoceros.ModelContentEnabler.TrackInfo.Key)
+                                Dim trackField As Field = fieldDictionary.GetField(Grasshopper.Rhinoceros.ModelContentEnabler.TrackInfo.Key)
 
-                                If f3 IsNot Nothing Then
+                                If trackField IsNot Nothing Then
                                     ' hide in autoui
-                                    f3.IsHiddenInAutoUI = True
+                                    trackField.IsHiddenInAutoUI = True
                                 End If
                             End If
                         End If
