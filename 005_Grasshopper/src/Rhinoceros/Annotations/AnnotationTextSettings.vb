@@ -360,7 +360,7 @@ Namespace Grasshopper.Rhinoceros.Annotations
       ''' </summary>
       Public Shared Function [From](ByVal dimStyle As Rhino.DocObjects.DimensionStyle) As Attributes
         If dimStyle Is Nothing Then Return Nothing
-        Dim ts2 = New Attributes With _
+        Return New Attributes With _
           {
           .Font = If(dimStyle.IsFieldOverriden(Rhino.DocObjects.DimensionStyle.Field.Font), dimStyle.Font, Nothing),
           .TextHeight = If(dimStyle.IsFieldOverriden(Rhino.DocObjects.DimensionStyle.Field.TextHeight), dimStyle.TextHeight, CType(Nothing, Double?)),
@@ -378,7 +378,6 @@ Namespace Grasshopper.Rhinoceros.Annotations
           .UseKerning = If(dimStyle.IsFieldOverriden(Rhino.DocObjects.DimensionStyle.Field.UseKerning), dimStyle.UseKerning, CType(Nothing, Boolean?)),
           .LineSpaceScale = If(dimStyle.IsFieldOverriden(Rhino.DocObjects.DimensionStyle.Field.LineSpaceScale), dimStyle.LineSpaceScale, CType(Nothing, Double?))
           }
-        Return ts2
       End Function
 
       Protected Friend Overrides Function Write(ByVal writer As GH_IO.Serialization.GH_IWriter) As Boolean

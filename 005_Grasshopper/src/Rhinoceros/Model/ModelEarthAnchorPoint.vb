@@ -200,10 +200,9 @@ Namespace Grasshopper.Rhinoceros.Model
       ' it changes only the model base point and axes.
       If GetType(GH_Plane).IsAssignableFrom(source.[GetType]()) Then
         Dim anchorPoint As Plane = DirectCast(source, GH_Plane).Value
-        Dim result = New Attributes With {
+        Return New Attributes With {
           .ModelCompass = anchorPoint
         }
-        Return result
       End If
 
       Return Nothing
@@ -403,7 +402,7 @@ Namespace Grasshopper.Rhinoceros.Model
         anchorPoint.GetEarthAnchorPlane(compass)
         Dim modelLocationSet As Boolean = anchorPoint.ModelLocationIsSet()
         Dim earthLocationSet As Boolean = anchorPoint.EarthLocationIsSet()
-        Dim result As New Attributes With {
+        Return New Attributes With {
           .Path = anchorPoint.Name,
           .Notes = anchorPoint.Description,
           .ModelCompass = If(Not modelLocationSet, New Nullable(Of Plane)(), New Nullable(Of Plane)(anchorPoint.GetModelCompass())),
@@ -412,7 +411,6 @@ Namespace Grasshopper.Rhinoceros.Model
           .Elevation = If(Not earthLocationSet, New Nullable(Of Double)(), New Nullable(Of Double)(anchorPoint.EarthBasepointElevation)),
           .ElevationCoordinateSystem = If(Not earthLocationSet, New Nullable(Of EarthCoordinateSystem)(), New Nullable(Of EarthCoordinateSystem)(anchorPoint.EarthBasepointElevationCoordinateSystem))
         }
-        Return result
       End Function
 
 #Region "Serialization"

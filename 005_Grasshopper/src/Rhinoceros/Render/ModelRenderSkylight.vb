@@ -111,7 +111,7 @@ Public NotInheritable Class ModelRenderSkylight : Inherits ModelContent
     End If
     ' Defaults: Guid.Empty when Id is unset, an empty name when Path is Nothing, and enabled when
     ' Enabled is unset.
-    Dim result As New Rhino.Geometry.Light With {
+    Return New Rhino.Geometry.Light With {
       .Id = Id.GetValueOrDefault,
       .Name = If(Path.ToString, String.Empty),
       .LightStyle = Rhino.Geometry.LightStyle.Ambient,
@@ -120,7 +120,6 @@ Public NotInheritable Class ModelRenderSkylight : Inherits ModelContent
       .Diffuse = backgroundColor,
       .Specular = backgroundColor
     }
-    Return result
   End Function
 
   Friend Overrides Sub GetReferences(references As ISet(Of ModelContentId))
