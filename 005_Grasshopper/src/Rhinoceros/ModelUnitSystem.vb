@@ -659,10 +659,9 @@ Namespace Grasshopper.Rhinoceros
 
     Public Overrides Function TooltipString() As String
       ' Ratio and symbol are shown only for a named unit with a defined physical size.
-      Dim tooltip As String = If(Me.BaseSystem <> UnitSystem.Unset AndAlso Me.BaseSystem <> UnitSystem.None AndAlso Not String.IsNullOrEmpty(Me.Name) AndAlso Not Double.IsNaN(Me.MetersPerUnit),
+      Return If(Me.BaseSystem <> UnitSystem.Unset AndAlso Me.BaseSystem <> UnitSystem.None AndAlso Not String.IsNullOrEmpty(Me.Name) AndAlso Not Double.IsNaN(Me.MetersPerUnit),
                               String.Format("{0} : {1} ({2} {3})", Me.TypeName, Me.DisplayName, FormatRatio(Me.Factor), _Value.Symbol),
                               String.Format("{0} : {1}", Me.TypeName, Me.DisplayName))
-      Return tooltip
     End Function
     Public Overrides Function GetHashCode() As Integer
       Return _Value.GetHashCode()

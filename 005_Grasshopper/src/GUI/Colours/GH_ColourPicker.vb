@@ -263,12 +263,11 @@ Partial Public Class GH_ColourPicker
                 ' value. The picker's alpha is applied separately because HSV2RGB has no alpha.
                 HSV2RGB(Wt, 1 - Ut, 1 - Vt, r, g, b)
 
-                Dim c As Color = Color.FromArgb(m_Alpha, _
+                Return Color.FromArgb(m_Alpha, _
                                                      Convert.ToInt32(255 * r), _
                                                      Convert.ToInt32(255 * g), _
                                                      Convert.ToInt32(255 * b))
 
-                Return c
             End If
         End Get
     End Property
