@@ -37,15 +37,15 @@ Namespace Grasshopper.GUI
       End If
       type_label.Text = proxy.Type.FullName
 
-      Dim ass As Reflection.Assembly = proxy.Type.Assembly
+      Dim assembly As Reflection.Assembly = proxy.Type.Assembly
       Dim asm As String
-      Dim asv As String
+      Dim dateText As String
 
       ' When Location is not a file on disk, both texts fall back to placeholders, but the version
       ' still comes from the type's assembly.
       If File.Exists(proxy.Location) Then
         asm = proxy.Location
-        asv = String.Format("{0} {1}", File.GetLastWriteTime(asm).ToShortDateString, File.GetLastWriteTime(asm).ToLongTimeString)
+        dateText = String.Format("{0} {1}", File.GetLastWriteTime(asm).ToShortDateString, File.GetLastWriteTime(asm).ToLongTimeString)
 
         ' Paths with more than six segments keep only the first and the last four; e.g.
         ' C:\a\b\c\d\e\f.gha (upper bound 6) becomes C:\…\c\d\e\f.gha.
@@ -56,10 +56,10 @@ Namespace Grasshopper.GUI
         End If
       Else
         asm = "Assembly manifest could not be resolved…"
-        asv = "Assembly date could not be resolved…"
+        dateText = "Assembly date could not be resolved…"
       End If
 
-      version_label.Text = String.Format("{0}    {{{1}}}", asv, ass.GetName.Version)
+      version_label.Text = String.Format("{0}    {{{1}}}", dateText, assembly.GetName.Version)
       assembly_label.Text = asm
     End Sub
 
