@@ -215,13 +215,13 @@ Namespace Grasshopper.Rhinoceros.Display
       If Not (QC_Type = other.QC_Type) Then Return CInt(QC_Type).CompareTo(other.QC_Type)
       Dim result As Integer
 
-      result = CByte(m_value.Color.R).CompareTo(other.QC_Col.R)
+      result = m_value.Color.R.CompareTo(other.QC_Col.R)
       If Not (result = 0) Then Return result
-      result = CByte(m_value.Color.G).CompareTo(other.QC_Col.G)
+      result = m_value.Color.G.CompareTo(other.QC_Col.G)
       If Not (result = 0) Then Return result
-      result = CByte(m_value.Color.B).CompareTo(other.QC_Col.B)
+      result = m_value.Color.B.CompareTo(other.QC_Col.B)
       If Not (result = 0) Then Return result
-      result = CByte(m_value.Color.A).CompareTo(other.QC_Col.A)
+      result = m_value.Color.A.CompareTo(other.QC_Col.A)
       If Not (result = 0) Then Return result
       Return 0
     End Function
