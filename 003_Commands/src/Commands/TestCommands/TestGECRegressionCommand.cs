@@ -103,7 +103,7 @@ namespace Commands.Commands.TestCommands
         stringBuilder.AppendLine(line);
         RhinoApp.WriteLine(line);
       }
-      string summary = string.Format("{0} of {1} GEC regression tests passed", (object) (tests.Length - failed), (object) tests.Length);
+      string summary = string.Format("{0} of {1} GEC regression tests passed", tests.Length - failed, tests.Length);
       stringBuilder.AppendLine(summary);
       RhinoApp.WriteLine(summary);
       File.WriteAllText(path, stringBuilder.ToString());
@@ -140,9 +140,9 @@ namespace Commands.Commands.TestCommands
         // Both ends are compared with a 1e-12 allowance, so the span has to be exact apart from
         // rounding.
         if (Math.Abs(interval.T0 - Expected.T0) > 1E-12 || Math.Abs(interval.T1 - Expected.T1) > 1E-12)
-          stringList.Add(string.Format("events {0} gave [{1}, {2}], expected [{3}, {4}]", (object) string.Join(" ", ((IEnumerable<Interval>) Intervals).Select<Interval, string>((Func<Interval, string>) (e => string.Format("[{0}, {1}]", (object) e.T0, (object) e.T1)))), (object) interval.T0, (object) interval.T1, (object) Expected.T0, (object) Expected.T1));
+          stringList.Add(string.Format("events {0} gave [{1}, {2}], expected [{3}, {4}]", string.Join(" ", Intervals.Select<Interval, string>(e => string.Format("[{0}, {1}]", e.T0, e.T1))), interval.T0, interval.T1, Expected.T0, Expected.T1));
       }
-      return stringList.Count == 0 ? (string) null : string.Join("; ", (IEnumerable<string>) stringList);
+      return stringList.Count == 0 ? (string) null : string.Join("; ", stringList);
     }
 
     /// <summary>
@@ -155,7 +155,7 @@ namespace Commands.Commands.TestCommands
     {
       using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
       {
-        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, TestGECRegressionCommand.KinkedStrips(1.0), (Action<EvaluationSettingsProfile>) (p => p.ATol = 0.2));
+        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, TestGECRegressionCommand.KinkedStrips(1.0), p => p.ATol = 0.2);
         double before = TestGECRegressionCommand.SharedEdgeMaxRel(vm);
         vm.ATol = 2.0;
         double after = TestGECRegressionCommand.SharedEdgeMaxRel(vm);
@@ -163,12 +163,12 @@ namespace Commands.Commands.TestCommands
         // state.
         using (RhinoDoc freshDoc = RhinoDoc.CreateHeadless((string) null))
         {
-          double fresh = TestGECRegressionCommand.SharedEdgeMaxRel(TestGECRegressionCommand.NewEvaluatedModel(freshDoc, TestGECRegressionCommand.KinkedStrips(1.0), (Action<EvaluationSettingsProfile>) (p => p.ATol = 2.0)));
+          double fresh = TestGECRegressionCommand.SharedEdgeMaxRel(TestGECRegressionCommand.NewEvaluatedModel(freshDoc, TestGECRegressionCommand.KinkedStrips(1.0), p => p.ATol = 2.0));
           if (double.IsNaN(before) || double.IsNaN(after) || double.IsNaN(fresh))
             return "no evaluation on the shared edge";
           if (Math.Abs(fresh - before) < 0.1)
-            return string.Format("test geometry does not depend on the G1 tolerance (G2 deviation {0} at 0.2, {1} at 2)", (object) before, (object) fresh);
-          return Math.Abs(after - fresh) <= 1E-09 ? (string) null : string.Format("after changing the G1 tolerance the G2 deviation is {0}; a fresh evaluation gives {1}", (object) after, (object) fresh);
+            return string.Format("test geometry does not depend on the G1 tolerance (G2 deviation {0} at 0.2, {1} at 2)", before, fresh);
+          return Math.Abs(after - fresh) <= 1E-09 ? (string) null : string.Format("after changing the G1 tolerance the G2 deviation is {0}; a fresh evaluation gives {1}", after, fresh);
         }
       }
     }
@@ -189,7 +189,7 @@ namespace Commands.Commands.TestCommands
         vm.DTol = 0.002;
         if (vm.EvaluationDots.Count == 0)
           return "no evaluation results after changing the G0 tolerance";
-        return vm.EvaluationDots.Any<EvalDot>((Func<EvalDot, bool>) (d => dotsBefore.Contains(d))) ? "results were not re-evaluated after changing the G0 tolerance" : (string) null;
+        return vm.EvaluationDots.Any<EvalDot>(d => dotsBefore.Contains(d)) ? "results were not re-evaluated after changing the G0 tolerance" : (string) null;
       }
     }
 
@@ -201,7 +201,7 @@ namespace Commands.Commands.TestCommands
     {
       using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
       {
-        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, TestGECRegressionCommand.KinkedStrips(1.0), (Action<EvaluationSettingsProfile>) (p => p.ATol = 2.0));
+        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, TestGECRegressionCommand.KinkedStrips(1.0), p => p.ATol = 2.0);
         double before = TestGECRegressionCommand.SharedEdgeMaxRel(vm);
         vm.ResetProfileToDefault();
         double after = TestGECRegressionCommand.SharedEdgeMaxRel(vm);
@@ -211,8 +211,8 @@ namespace Commands.Commands.TestCommands
           if (double.IsNaN(before) || double.IsNaN(after) || double.IsNaN(fresh))
             return "no evaluation on the shared edge";
           if (Math.Abs(fresh - before) < 0.1)
-            return string.Format("test geometry does not depend on the G1 tolerance (G2 deviation {0} at 2, {1} at default)", (object) before, (object) fresh);
-          return Math.Abs(after - fresh) <= 1E-09 ? (string) null : string.Format("after Restore Defaults the G2 deviation is {0}; a fresh evaluation gives {1}", (object) after, (object) fresh);
+            return string.Format("test geometry does not depend on the G1 tolerance (G2 deviation {0} at 2, {1} at default)", before, fresh);
+          return Math.Abs(after - fresh) <= 1E-09 ? (string) null : string.Format("after Restore Defaults the G2 deviation is {0}; a fresh evaluation gives {1}", after, fresh);
         }
       }
     }
@@ -231,8 +231,8 @@ namespace Commands.Commands.TestCommands
       }, surfaces[1].Faces.ToList<BrepFace>(), results, null);
       if (results.Count == 0)
         return "no evaluation results";
-      int userStrings = ((IEnumerable<Brep>) surfaces).Sum<Brep>((Func<Brep, int>) (b => ((IEnumerable<BrepFace>) b.Faces).Sum<BrepFace>((Func<BrepFace, int>) (f => f.GetUserStrings().Count))));
-      return userStrings != 0 ? string.Format("evaluation wrote {0} user strings onto the input faces", (object) userStrings) : (string) null;
+      int userStrings = surfaces.Sum<Brep>(b => b.Faces.Sum<BrepFace>(f => f.GetUserStrings().Count));
+      return userStrings != 0 ? string.Format("evaluation wrote {0} user strings onto the input faces", userStrings) : (string) null;
     }
 
     /// <summary>
@@ -245,13 +245,13 @@ namespace Commands.Commands.TestCommands
       using (RhinoDoc rhinoDoc = RhinoDoc.CreateHeadless((string) null))
       {
         Brep[] kinkedStrips = TestGECRegressionCommand.KinkedStrips(1.0);
-        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(rhinoDoc, (IEnumerable<Brep>) kinkedStrips, (Action<EvaluationSettingsProfile>) null);
+        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(rhinoDoc, kinkedStrips, (Action<EvaluationSettingsProfile>) null);
         // Same rule as DraggedStrip: the mirrored strip is the one reaching below x = -0.1.
-        Guid edited = vm.Session.Guids.First<Guid>((Func<Guid, bool>) (g => rhinoDoc.Objects.FindId(g)?.Geometry is Brep brep && brep.GetBoundingBox(true).Min.X < -0.1));
+        Guid edited = vm.Session.Guids.First<Guid>(g => rhinoDoc.Objects.FindId(g)?.Geometry is Brep brep && brep.GetBoundingBox(true).Min.X < -0.1);
         int resultsBefore = TestGECRegressionCommand.ResultsOnSharedEdge(vm);
         if (resultsBefore != 1)
-          return string.Format("expected 1 result on the shared edge before dragging, found {0}", (object) resultsBefore);
-        EvalDot evalDot = vm.EvaluationDots.First<EvalDot>((Func<EvalDot, bool>) (d => TestGECRegressionCommand.IsOnSharedEdge(d.Position)));
+          return string.Format("expected 1 result on the shared edge before dragging, found {0}", resultsBefore);
+        EvalDot evalDot = vm.EvaluationDots.First<EvalDot>(d => TestGECRegressionCommand.IsOnSharedEdge(d.Position));
         // The shared edge is selected before dragging, so the selection has to survive the
         // refreshes too.
         vm.SetSelection(evalDot.id);
@@ -262,7 +262,7 @@ namespace Commands.Commands.TestCommands
         movedBack.Translate(0.0, 0.2, 0.0);
         vm.Session.RefreshSurfaceWithFaces(edited, movedBack.Faces.ToList<BrepFace>());
         int resultsAfter = TestGECRegressionCommand.ResultsOnSharedEdge(vm);
-        return resultsAfter == 1 ? (string) null : string.Format("{0} results on the shared edge after dragging its partner away and back", (object) resultsAfter);
+        return resultsAfter == 1 ? (string) null : string.Format("{0} results on the shared edge after dragging its partner away and back", resultsAfter);
       }
     }
 
@@ -286,9 +286,9 @@ namespace Commands.Commands.TestCommands
       {
         ContinuityType level = ContinuityClassifier.Level(TestGECRegressionCommand.Synthetic(gap, 0.0, 0.0, false), profile);
         if (level != expected)
-          stringList.Add(string.Format((IFormatProvider) CultureInfo.InvariantCulture, "gap {0} at G0 tolerance {1} gave {2}, expected {3}", (object) gap, (object) profile.DTol, (object) level, (object) expected));
+          stringList.Add(string.Format(CultureInfo.InvariantCulture, "gap {0} at G0 tolerance {1} gave {2}, expected {3}", gap, profile.DTol, level, expected));
       }
-      return stringList.Count == 0 ? (string) null : string.Join("; ", (IEnumerable<string>) stringList);
+      return stringList.Count == 0 ? (string) null : string.Join("; ", stringList);
     }
 
     private static string ListedAndGraphedAgree()
@@ -387,7 +387,7 @@ namespace Commands.Commands.TestCommands
                       // Every disagreement is counted, but only the first five are kept as
                       // examples so the report line stays short.
                       if (cases++ < 5)
-                        examples.Add(string.Format((IFormatProvider) CultureInfo.InvariantCulture, "{0} (mode {1}, good {2}, filtered {3}, gap {4}, angle {5}, rel {6}, kink {7})", (object) problem, (object) dotMode, (object) showGood, (object) showFiltered, (object) maxDist, (object) maxAngle, (object) maxRel, (object) hasKink));
+                        examples.Add(string.Format(CultureInfo.InvariantCulture, "{0} (mode {1}, good {2}, filtered {3}, gap {4}, angle {5}, rel {6}, kink {7})", problem, dotMode, showGood, showFiltered, maxDist, maxAngle, maxRel, hasKink));
                     }
                   }
                 }
@@ -396,7 +396,7 @@ namespace Commands.Commands.TestCommands
           }
         }
       }
-      return cases == 0 ? (string) null : string.Format("{0} cases, e.g. {1}", (object) cases, (object) string.Join("; ", (IEnumerable<string>) examples));
+      return cases == 0 ? (string) null : string.Format("{0} cases, e.g. {1}", cases, string.Join("; ", examples));
     }
 
     /// <summary>
@@ -405,7 +405,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string Expect(List<int> got, params int[] expected)
     {
-      return !((IEnumerable<int>) got).SequenceEqual<int>((IEnumerable<int>) expected) ? string.Format("got [{0}], expected [{1}]", (object) string.Join<int>(", ", (IEnumerable<int>) got), (object) string.Join<int>(", ", (IEnumerable<int>) expected)) : (string) null;
+      return !got.SequenceEqual<int>(expected) ? string.Format("got [{0}], expected [{1}]", string.Join<int>(", ", got), string.Join<int>(", ", expected)) : (string) null;
     }
 
     /// <summary>
@@ -473,9 +473,9 @@ namespace Commands.Commands.TestCommands
         Brep box = Brep.CreateFromBox(new BoundingBox(0.0, 0.0, 0.0, 1.0, 1.0, 1.0));
         GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(rhinoDoc, new Brep[] { box }, (Action<EvaluationSettingsProfile>) null);
         Guid boxId = vm.Session.Guids.First<Guid>();
-        Dictionary<ResultKey, int> before = vm.EvaluationDots.ToDictionary<EvalDot, ResultKey, int>((Func<EvalDot, ResultKey>) (d => d.Key), (Func<EvalDot, int>) (d => d.id));
+        Dictionary<ResultKey, int> before = vm.EvaluationDots.ToDictionary<EvalDot, ResultKey, int>(d => d.Key, d => d.id);
         if (before.Count != 12)
-          return string.Format("expected 12 joined edges, found {0}", (object) before.Count);
+          return string.Format("expected 12 joined edges, found {0}", before.Count);
         // Transform with deleteOriginal set to true keeps the same object id, so the session's
         // Guid still points at the box.
         rhinoDoc.Objects.Transform(boxId, Transform.Translation(10.0, 0.0, 0.0), true);
@@ -483,14 +483,14 @@ namespace Commands.Commands.TestCommands
         {
           boxId
         });
-        int changed = vm.EvaluationDots.Count<EvalDot>((Func<EvalDot, bool>) (d =>
+        int changed = vm.EvaluationDots.Count<EvalDot>(d =>
         {
           int number;
           return !before.TryGetValue(d.Key, out number) || number != d.id;
-        }));
+        });
         string str;
         if (changed != 0 || vm.EvaluationDots.Count != 12)
-          str = string.Format("{0} of {1} edges got another number after the move", (object) changed, (object) vm.EvaluationDots.Count);
+          str = string.Format("{0} of {1} edges got another number after the move", changed, vm.EvaluationDots.Count);
         else
           str = (string) null;
         return str;
@@ -598,28 +598,28 @@ namespace Commands.Commands.TestCommands
       using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
       {
         GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, new Brep[] { TestGECRegressionCommand.Square(0.0, 1.0), TestGECRegressionCommand.Square(1.0, 2.0), TestGECRegressionCommand.Square(2.0, 3.0) }, (Action<EvaluationSettingsProfile>) null);
-        Dictionary<ResultKey, int> user = vm.EvaluationDots.ToDictionary<EvalDot, ResultKey, int>((Func<EvalDot, ResultKey>) (d => d.Key), (Func<EvalDot, int>) (d => d.id));
+        Dictionary<ResultKey, int> user = vm.EvaluationDots.ToDictionary<EvalDot, ResultKey, int>(d => d.Key, d => d.id);
         if (user.Count == 0)
           return "no results for the user's surfaces";
         List<string> stringList = new List<string>();
         Brep[] kinkedStrips = TestGECRegressionCommand.KinkedStrips(1.0);
-        vm.DataProvider = (IGECDataProvider) new TestGECRegressionCommand.TestProvider(kinkedStrips[0], (IList<Brep>) new List<Brep>(1)
+        vm.DataProvider = new TestGECRegressionCommand.TestProvider(kinkedStrips[0], new List<Brep>(1)
         {
           kinkedStrips[1]
         }, EvaluationSettingsProfile.Default);
         if (vm.EvaluationDots.Count == 0)
           stringList.Add("no results for Patch");
-        else if (vm.EvaluationDots.Min<EvalDot>((Func<EvalDot, int>) (d => d.id)) != 0)
-          stringList.Add(string.Format("Patch's numbers start at {0}", (object) vm.EvaluationDots.Min<EvalDot>((Func<EvalDot, int>) (d => d.id))));
+        else if (vm.EvaluationDots.Min<EvalDot>(d => d.id) != 0)
+          stringList.Add(string.Format("Patch's numbers start at {0}", vm.EvaluationDots.Min<EvalDot>(d => d.id)));
         vm.DataProvider = (IGECDataProvider) null;
-        int changed = vm.EvaluationDots.Count<EvalDot>((Func<EvalDot, bool>) (d =>
+        int changed = vm.EvaluationDots.Count<EvalDot>(d =>
         {
           int number;
           return !user.TryGetValue(d.Key, out number) || number != d.id;
-        }));
+        });
         if (vm.EvaluationDots.Count != user.Count || changed > 0)
-          stringList.Add(string.Format("after Patch {0} of {1} user results have another number (numbers {2})", (object) changed, (object) vm.EvaluationDots.Count, (object) string.Join<int>(",", vm.EvaluationDots.Select<EvalDot, int>((Func<EvalDot, int>) (d => d.id)).OrderBy<int, int>((Func<int, int>) (n => n)))));
-        return stringList.Count == 0 ? (string) null : string.Join("; ", (IEnumerable<string>) stringList);
+          stringList.Add(string.Format("after Patch {0} of {1} user results have another number (numbers {2})", changed, vm.EvaluationDots.Count, string.Join<int>(",", vm.EvaluationDots.Select<EvalDot, int>(d => d.id).OrderBy<int, int>(n => n))));
+        return stringList.Count == 0 ? (string) null : string.Join("; ", stringList);
       }
     }
 
@@ -638,7 +638,7 @@ namespace Commands.Commands.TestCommands
         Brep[] kinkedStrips = TestGECRegressionCommand.KinkedStrips(1.0);
         EvaluationSettingsProfile profile = EvaluationSettingsProfile.Default;
         profile.Name = "Patch";
-        continuityViewModel.DataProvider = (IGECDataProvider) new TestGECRegressionCommand.TestProvider(kinkedStrips[0], (IList<Brep>) new List<Brep>(1)
+        continuityViewModel.DataProvider = new TestGECRegressionCommand.TestProvider(kinkedStrips[0], new List<Brep>(1)
         {
           kinkedStrips[1]
         }, profile);
@@ -656,7 +656,7 @@ namespace Commands.Commands.TestCommands
           stringList.Add("the user's settings are not restored");
         if (!continuityViewModel.CanAddObjects() || !continuityViewModel.CanEdit("DTol"))
           stringList.Add("editing is not restored");
-        return stringList.Count == 0 ? (string) null : string.Join("; ", (IEnumerable<string>) stringList);
+        return stringList.Count == 0 ? (string) null : string.Join("; ", stringList);
       }
     }
 
@@ -681,11 +681,11 @@ namespace Commands.Commands.TestCommands
           GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, TestGECRegressionCommand.KinkedStrips(1.0), (Action<EvaluationSettingsProfile>) null);
           List<EvalDot> before = vm.EvaluationDots.ToList<EvalDot>();
           Change(vm);
-          if (vm.EvaluationDots.Count == 0 || vm.EvaluationDots.Any<EvalDot>((Func<EvalDot, bool>) (d => before.Contains(d))))
+          if (vm.EvaluationDots.Count == 0 || vm.EvaluationDots.Any<EvalDot>(d => before.Contains(d)))
             stringList.Add(Name);
         }
       }
-      return stringList.Count == 0 ? (string) null : "not re-evaluated after changing " + string.Join(", ", (IEnumerable<string>) stringList);
+      return stringList.Count == 0 ? (string) null : "not re-evaluated after changing " + string.Join(", ", stringList);
     }
 
     /// <summary>
@@ -709,7 +709,7 @@ namespace Commands.Commands.TestCommands
       List<EvaluationSettingsProfile> loaded = EvaluationSettingsProfile.FromJson(EvaluationSettingsProfile.ToJson(new EvaluationSettingsProfile[] { other, last }));
       if (loaded.Count != 2 || loaded[1].Name != "Default" || loaded[1].ATol != 0.5 || loaded[1].G1GraphScale != 7.0 || loaded[1].G0GraphScale != 1.0)
         stringList.Add("saved settings did not load back with the user's last");
-      return stringList.Count == 0 ? (string) null : string.Join("; ", (IEnumerable<string>) stringList);
+      return stringList.Count == 0 ? (string) null : string.Join("; ", stringList);
     }
 
     /// <summary>
@@ -721,29 +721,29 @@ namespace Commands.Commands.TestCommands
       using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
       {
         Brep[] kinkedStrips = TestGECRegressionCommand.KinkedStrips(1.0);
-        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, (IEnumerable<Brep>) kinkedStrips, (Action<EvaluationSettingsProfile>) null);
+        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, kinkedStrips, (Action<EvaluationSettingsProfile>) null);
         Guid edited = TestGECRegressionCommand.DraggedStrip(doc, vm);
-        vm.SetSelection(vm.EvaluationDots.First<EvalDot>((Func<EvalDot, bool>) (d => TestGECRegressionCommand.IsOnSharedEdge(d.Position))).id);
+        vm.SetSelection(vm.EvaluationDots.First<EvalDot>(d => TestGECRegressionCommand.IsOnSharedEdge(d.Position)).id);
         int updates = 0;
         int withoutSelection = 0;
-        vm.PropertyChanged += (PropertyChangedEventHandler) ((s, e) =>
+        vm.PropertyChanged += (s, e) =>
         {
           if (!(e.PropertyName == "CurrentDotIndices"))
             return;
           vm.UpdateData();
-        });
-        vm.RowsReady = (Action<List<EvalRow>>) (rows =>
+        };
+        vm.RowsReady = rows =>
         {
           ++updates;
-          if (!rows.Any<EvalRow>((Func<EvalRow, bool>) (r => vm.CurrentDotIndices.Contains(r.Id))))
+          if (!rows.Any<EvalRow>(r => vm.CurrentDotIndices.Contains(r.Id)))
             ++withoutSelection;
           // The rows are applied so that later selection checks see the new grid.
           vm.ReplaceRows(rows);
-        });
+        };
         Brep duplicateBrep = kinkedStrips[1].DuplicateBrep();
         duplicateBrep.Translate(0.0, 0.1, 0.0);
         vm.Session.RefreshSurfaceWithFaces(edited, duplicateBrep.Faces.ToList<BrepFace>());
-        return updates == 1 && withoutSelection == 0 ? (string) null : string.Format("{0} grid updates in one drag step, {1} without the selected edge", (object) updates, (object) withoutSelection);
+        return updates == 1 && withoutSelection == 0 ? (string) null : string.Format("{0} grid updates in one drag step, {1} without the selected edge", updates, withoutSelection);
       }
     }
 
@@ -756,22 +756,22 @@ namespace Commands.Commands.TestCommands
       using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
       {
         Brep[] kinkedStrips = TestGECRegressionCommand.KinkedStrips(1.0);
-        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, (IEnumerable<Brep>) kinkedStrips, (Action<EvaluationSettingsProfile>) null);
+        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, kinkedStrips, (Action<EvaluationSettingsProfile>) null);
         Guid edited = TestGECRegressionCommand.DraggedStrip(doc, vm);
-        EvalRow before = vm.data.FirstOrDefault<EvalRow>((Func<EvalRow, bool>) (r => TestGECRegressionCommand.IsOnSharedEdge(vm.EvaluationDots.First<EvalDot>((Func<EvalDot, bool>) (d => d.id == r.Id)).Position)));
+        EvalRow before = vm.data.FirstOrDefault<EvalRow>(r => TestGECRegressionCommand.IsOnSharedEdge(vm.EvaluationDots.First<EvalDot>(d => d.id == r.Id).Position));
         if (before == null)
           return "the shared edge is not listed";
         Brep duplicateBrep = kinkedStrips[1].DuplicateBrep();
         duplicateBrep.Rotate(RhinoMath.ToRadians(1.0), Vector3d.YAxis, new Point3d(0.0, 0.0, 1.0));
         vm.Session.RefreshSurfaceWithFaces(edited, duplicateBrep.Faces.ToList<BrepFace>());
-        EvalRow after = vm.data.FirstOrDefault<EvalRow>((Func<EvalRow, bool>) (r => r.Id == before.Id));
+        EvalRow after = vm.data.FirstOrDefault<EvalRow>(r => r.Id == before.Id);
         if (after == null)
           return "the shared edge is no longer listed";
         // This compares references: a new row with equal values still counts as replaced.
         if (before != after)
           return "the shared edge's row was replaced";
-        EvalDot evalDot = vm.EvaluationDots.First<EvalDot>((Func<EvalDot, bool>) (d => d.id == after.Id));
-        return after.Tan == evalDot.MaxAngle ? (string) null : string.Format("the row shows angle {0}, the result is {1}", (object) after.Tan, (object) evalDot.MaxAngle);
+        EvalDot evalDot = vm.EvaluationDots.First<EvalDot>(d => d.id == after.Id);
+        return after.Tan == evalDot.MaxAngle ? (string) null : string.Format("the row shows angle {0}, the result is {1}", after.Tan, evalDot.MaxAngle);
       }
     }
 
@@ -789,8 +789,8 @@ namespace Commands.Commands.TestCommands
           for (int y = 0; y < 6; ++y)
             rawGeometry.Add(Brep.CreateFromCornerPoints(new Point3d((double) x, (double) y, 0.0), new Point3d((double) (x + 1), (double) y, 0.0), new Point3d((double) (x + 1), (double) (y + 1), 0.0), new Point3d((double) x, (double) (y + 1), 0.0), 0.001));
         }
-        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, (IEnumerable<Brep>) rawGeometry, (Action<EvaluationSettingsProfile>) null);
-        Guid edited = vm.Session.Guids.First<Guid>((Func<Guid, bool>) (g => doc.Objects.FindId(g).Geometry.GetBoundingBox(true).Min.DistanceTo(new Point3d(3.0, 3.0, 0.0)) < 0.01));
+        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, rawGeometry, (Action<EvaluationSettingsProfile>) null);
+        Guid edited = vm.Session.Guids.First<Guid>(g => doc.Objects.FindId(g).Geometry.GetBoundingBox(true).Min.DistanceTo(new Point3d(3.0, 3.0, 0.0)) < 0.01);
         int count = vm.EvaluationDots.Count;
         Brep duplicateBrep = ((Brep) doc.Objects.FindId(edited).Geometry).DuplicateBrep();
         // The lift of 0.0005 stays below the 0.001 G0 tolerance, so the number of results has to
@@ -799,10 +799,10 @@ namespace Commands.Commands.TestCommands
         vm.Session.RefreshSurfaceWithFaces(edited, duplicateBrep.Faces.ToList<BrepFace>());
         List<string> stringList = new List<string>();
         if (vm.Session.LastDragNeighbourFaces > 8)
-          stringList.Add(string.Format("evaluated against {0} faces", (object) vm.Session.LastDragNeighbourFaces));
+          stringList.Add(string.Format("evaluated against {0} faces", vm.Session.LastDragNeighbourFaces));
         if (vm.EvaluationDots.Count != count)
-          stringList.Add(string.Format("{0} results after the drag step, {1} before", (object) vm.EvaluationDots.Count, (object) count));
-        return stringList.Count == 0 ? (string) null : string.Join("; ", (IEnumerable<string>) stringList);
+          stringList.Add(string.Format("{0} results after the drag step, {1} before", vm.EvaluationDots.Count, count));
+        return stringList.Count == 0 ? (string) null : string.Join("; ", stringList);
       }
     }
 
@@ -820,7 +820,7 @@ namespace Commands.Commands.TestCommands
         Brep[] kinkedStrips = TestGECRegressionCommand.KinkedStrips(1.0);
         Brep duplicateBrep = kinkedStrips[1].DuplicateBrep();
         duplicateBrep.Translate(0.0, 0.0, 1.0);
-        continuityViewModel.DataProvider = (IGECDataProvider) new TestGECRegressionCommand.UpdatingProvider(kinkedStrips[0], kinkedStrips[1], duplicateBrep);
+        continuityViewModel.DataProvider = new TestGECRegressionCommand.UpdatingProvider(kinkedStrips[0], kinkedStrips[1], duplicateBrep);
         return double.IsNaN(TestGECRegressionCommand.SharedEdgeMaxRel(continuityViewModel)) ? (string) null : "the shared edge of the data before the update is shown";
       }
     }
@@ -840,9 +840,9 @@ namespace Commands.Commands.TestCommands
         Brep right = Brep.CreateFromCornerPoints(new Point3d(1.0, 0.0, 0.0), new Point3d(2.0, 0.0, 0.0), new Point3d(2.0, 1.0, 0.0), new Point3d(1.0, 1.0, 0.0), 0.001);
         Brep top = Brep.CreateFromCornerPoints(new Point3d(0.0, 1.0, 0.0), new Point3d(1.0, 1.0, 0.0), new Point3d(1.0, 2.0, 0.0), new Point3d(0.0, 2.0, 0.0), 0.001);
         GlobalEdgeContinuityViewModel viewModel = TestGECRegressionCommand.NewEvaluatedModel(doc, new Brep[] { dragged, right, top }, (Action<EvaluationSettingsProfile>) null);
-        Guid edited = viewModel.Session.Guids.First<Guid>((Func<Guid, bool>) (g => doc.Objects.FindId(g).Geometry.GetBoundingBox(true).Min.DistanceTo(Point3d.Origin) < 0.01));
+        Guid edited = viewModel.Session.Guids.First<Guid>(g => doc.Objects.FindId(g).Geometry.GetBoundingBox(true).Min.DistanceTo(Point3d.Origin) < 0.01);
         rightEdge = new Point3d(1.0, 0.5, 0.0);
-        EvalDot evalDot = viewModel.EvaluationDots.FirstOrDefault<EvalDot>((Func<EvalDot, bool>) (d => d.Position.DistanceTo(rightEdge) < 0.01));
+        EvalDot evalDot = viewModel.EvaluationDots.FirstOrDefault<EvalDot>(d => d.Position.DistanceTo(rightEdge) < 0.01);
         if (evalDot == null)
           return "the right edge was not evaluated";
         number = evalDot.id;
@@ -852,23 +852,23 @@ namespace Commands.Commands.TestCommands
         viewModel.Session.RefreshSurfaceWithFaces(edited, movedAway.Faces.ToList<BrepFace>());
         // While the edge is out of range, the selection has to keep its number instead of moving
         // to another edge.
-        if (!viewModel.CurrentDotIndices.SetEquals((IEnumerable<int>) new int[1]
+        if (!viewModel.CurrentDotIndices.SetEquals(new int[1]
         {
           number
         }))
-          return string.Format("out of range, edge {0} is selected instead of {1}", (object) string.Join<int>(",", (IEnumerable<int>) viewModel.CurrentDotIndices), (object) number);
+          return string.Format("out of range, edge {0} is selected instead of {1}", string.Join<int>(",", viewModel.CurrentDotIndices), number);
         // Putting the square back has to restore one result on the right edge with the same
         // number.
         viewModel.Session.RefreshSurfaceWithFaces(edited, dragged.DuplicateBrep().Faces.ToList<BrepFace>());
-        if (!viewModel.CurrentDotIndices.SetEquals((IEnumerable<int>) new int[1]
+        if (!viewModel.CurrentDotIndices.SetEquals(new int[1]
         {
           number
         }))
-          return string.Format("back in range, edge {0} is selected instead of {1}", (object) string.Join<int>(",", (IEnumerable<int>) viewModel.CurrentDotIndices), (object) number);
-        int onRightEdge = viewModel.EvaluationDots.Count<EvalDot>((Func<EvalDot, bool>) (d => d.Position.DistanceTo(rightEdge) < 0.01));
+          return string.Format("back in range, edge {0} is selected instead of {1}", string.Join<int>(",", viewModel.CurrentDotIndices), number);
+        int onRightEdge = viewModel.EvaluationDots.Count<EvalDot>(d => d.Position.DistanceTo(rightEdge) < 0.01);
         if (onRightEdge != 1)
-          return string.Format("{0} results on the right edge after it came back", (object) onRightEdge);
-        return viewModel.EvaluationDots.Any<EvalDot>((Func<EvalDot, bool>) (d => d.id == number && d.Position.DistanceTo(rightEdge) < 0.01)) ? (string) null : "the returned edge has another number";
+          return string.Format("{0} results on the right edge after it came back", onRightEdge);
+        return viewModel.EvaluationDots.Any<EvalDot>(d => d.id == number && d.Position.DistanceTo(rightEdge) < 0.01) ? (string) null : "the returned edge has another number";
       }
     }
 
@@ -878,7 +878,7 @@ namespace Commands.Commands.TestCommands
     {
       // The mirrored strip is the only one whose bounding box reaches below x = -0.1 (its minimum
       // is about -0.5), so that is how the dragged strip is found.
-      return vm.Session.Guids.First<Guid>((Func<Guid, bool>) (g => doc.Objects.FindId(g)?.Geometry is Brep brep && brep.GetBoundingBox(true).Min.X < -0.1));
+      return vm.Session.Guids.First<Guid>(g => doc.Objects.FindId(g)?.Geometry is Brep brep && brep.GetBoundingBox(true).Min.X < -0.1);
     }
 
     /// <summary>
@@ -908,7 +908,7 @@ namespace Commands.Commands.TestCommands
 
     private static int ResultsOnSharedEdge(GlobalEdgeContinuityViewModel vm)
     {
-      return vm.EvaluationDots.Count<EvalDot>((Func<EvalDot, bool>) (d => TestGECRegressionCommand.IsOnSharedEdge(d.Position)));
+      return vm.EvaluationDots.Count<EvalDot>(d => TestGECRegressionCommand.IsOnSharedEdge(d.Position));
     }
 
     /// <summary>
@@ -922,13 +922,13 @@ namespace Commands.Commands.TestCommands
     private static Brep[] KinkedStrips(double kinkDegrees)
     {
       ArcCurve arcCurve = new ArcCurve(new Arc(new Circle(new Plane(Point3d.Origin, Vector3d.XAxis, Vector3d.ZAxis), 1.0), new Interval(RhinoMath.ToRadians(60.0), RhinoMath.ToRadians(90.0))));
-      Curve duplicateCurve = ((Curve) arcCurve).DuplicateCurve();
+      Curve duplicateCurve = arcCurve.DuplicateCurve();
       duplicateCurve.Transform(Transform.Mirror(Plane.WorldYZ));
       // The pivot has to stay at (0, 0, 1). Moving it would open a gap and turn the kink into a G0
       // failure.
       duplicateCurve.Transform(Transform.Rotation(RhinoMath.ToRadians(kinkDegrees), Vector3d.YAxis, new Point3d(0.0, 0.0, 1.0)));
       Vector3d extrusionVector = new Vector3d(0.0, 1.0, 0.0);
-      Brep brep1 = Surface.CreateExtrusion((Curve) arcCurve, extrusionVector).ToBrep();
+      Brep brep1 = Surface.CreateExtrusion(arcCurve, extrusionVector).ToBrep();
       Brep brep2 = Surface.CreateExtrusion(duplicateCurve, extrusionVector).ToBrep();
       return new Brep[2]{ brep1, brep2 };
     }
@@ -965,7 +965,7 @@ namespace Commands.Commands.TestCommands
     private static double SharedEdgeMaxRel(GlobalEdgeContinuityViewModel vm)
     {
       Point3d mid = new Point3d(0.0, 0.5, 1.0);
-      EvalDot evalDot = vm.EvaluationDots.OrderBy<EvalDot, double>((Func<EvalDot, double>) (d => d.Position.DistanceTo(mid))).FirstOrDefault<EvalDot>();
+      EvalDot evalDot = vm.EvaluationDots.OrderBy<EvalDot, double>(d => d.Position.DistanceTo(mid)).FirstOrDefault<EvalDot>();
       return evalDot == null || evalDot.Position.DistanceTo(mid) > 0.01 ? double.NaN : evalDot.MaxRel;
     }
 
@@ -1009,9 +1009,9 @@ namespace Commands.Commands.TestCommands
             this._around = this._updated;
             EventHandler updateRequired = this.UpdateRequired;
             if (updateRequired != null)
-              updateRequired((object) this, EventArgs.Empty);
+              updateRequired(this, EventArgs.Empty);
           }
-          return (IList<Brep>) new List<Brep>(1) { around };
+          return new List<Brep>(1) { around };
         }
       }
 
