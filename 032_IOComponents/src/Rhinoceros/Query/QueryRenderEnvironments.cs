@@ -52,15 +52,15 @@ namespace IOComponents.Rhinoceros.Query
       int index = 0;
       // The input is looked up by the name of its definition, so the Name set in the static
       // constructor has to match.
-      if (!TryGetData(DA, (inputs[index++].Param as IGH_InstanceDescription).Name, out string data))
+      if (!TryGetData(DA, inputs[index++].Param.Name, out string data))
         return;
       Param_MatchText param_MatchText = Params.Input[0] as Param_MatchText;
       // The query below is deferred, so it is enumerated inside SetDataList and therefore still
       // within this using scope.
       using (ModelManifest.EnableSynchronisedContent(ExpireOnModelEvent))
       {
-        IEnumerable<ModelRenderEnvironment> renderEnvironments = rhinoDoc.RenderEnvironments.Where<RenderEnvironment>((Func<RenderEnvironment, bool>) (x => PassFilter((RenderContent) x, data, param_MatchText))).Select<RenderEnvironment, ModelRenderEnvironment>((Func<RenderEnvironment, ModelRenderEnvironment>) (x => (ModelRenderEnvironment) x));
-        DA.SetDataList(0, (IEnumerable) renderEnvironments.TakeWhileIsNotEscapeKeyDown(this, 2));
+        IEnumerable<ModelRenderEnvironment> renderEnvironments = rhinoDoc.RenderEnvironments.Where<RenderEnvironment>(x => PassFilter(x, data, param_MatchText)).Select<RenderEnvironment, ModelRenderEnvironment>(x => (ModelRenderEnvironment) x);
+        DA.SetDataList(0, renderEnvironments.TakeWhileIsNotEscapeKeyDown(this, 2));
       }
     }
 
@@ -134,7 +134,7 @@ namespace IOComponents.Rhinoceros.Query
         {
           // The solution is expired if either the old or the new name matches any filter value.
           // One match is enough, so the loop stops there.
-          if (PassFilter(newState, allDatum.Value, input) || PassFilter((RenderContent) (oldState as RenderEnvironment), allDatum.Value, input))
+          if (PassFilter(newState, allDatum.Value, input) || PassFilter(oldState as RenderEnvironment, allDatum.Value, input))
           {
             DocumentModified(document);
             break;
@@ -155,13 +155,13 @@ namespace IOComponents.Rhinoceros.Query
       paramMatchText.NickName = "N";
       paramMatchText.Description = "Name filter. Right-click on this parameter to set the matching method.";
       paramMatchText.Optional = true;
-      QueryRenderEnvironments.inputs = new ParamDefinition[] { new ParamDefinition((IGH_Param) paramMatchText) };
+      QueryRenderEnvironments.inputs = new ParamDefinition[] { new ParamDefinition(paramMatchText) };
       Param_ModelRenderEnvironment paramModelRenderEnvironment = new Param_ModelRenderEnvironment();
       paramModelRenderEnvironment.Name = "Environments";
       paramModelRenderEnvironment.NickName = "E";
       paramModelRenderEnvironment.Description = "The resultant list of available environments in the model.";
       paramModelRenderEnvironment.Access = GH_ParamAccess.list;
-      QueryRenderEnvironments.outputs = new ParamDefinition[] { new ParamDefinition((IGH_Param) paramModelRenderEnvironment) };
+      QueryRenderEnvironments.outputs = new ParamDefinition[] { new ParamDefinition(paramModelRenderEnvironment) };
     }
   }
 }

@@ -50,15 +50,15 @@ namespace IOComponents.Rhinoceros.Query
       int index = 0;
       // The input is looked up by the name of its definition, so the Name set in the static
       // constructor has to match.
-      if (!TryGetData(DA, (inputs[index++].Param as IGH_InstanceDescription).Name, out string data))
+      if (!TryGetData(DA, inputs[index++].Param.Name, out string data))
         return;
       Param_MatchText param_MatchText = Params.Input[0] as Param_MatchText;
       // The query below is deferred, so it is enumerated inside SetDataList and therefore still
       // within this using scope.
       using (ModelManifest.EnableSynchronisedContent(ExpireOnModelEvent))
       {
-        IEnumerable<ModelRenderMaterial> renderMaterials = rhinoDoc.RenderMaterials.Where<RenderMaterial>((Func<RenderMaterial, bool>) (x => PassFilter((RenderContent) x, data, param_MatchText))).Select<RenderMaterial, ModelRenderMaterial>((Func<RenderMaterial, ModelRenderMaterial>) (x => (ModelRenderMaterial) x));
-        DA.SetDataList(0, (IEnumerable) renderMaterials.TakeWhileIsNotEscapeKeyDown(this, 2));
+        IEnumerable<ModelRenderMaterial> renderMaterials = rhinoDoc.RenderMaterials.Where<RenderMaterial>(x => PassFilter(x, data, param_MatchText)).Select<RenderMaterial, ModelRenderMaterial>(x => (ModelRenderMaterial) x);
+        DA.SetDataList(0, renderMaterials.TakeWhileIsNotEscapeKeyDown(this, 2));
       }
     }
 
@@ -132,7 +132,7 @@ namespace IOComponents.Rhinoceros.Query
         {
           // The solution is expired if either the old or the new name matches any filter value.
           // One match is enough, so the loop stops there.
-          if (PassFilter(newState, allDatum.Value, input) || PassFilter((RenderContent) (oldState as RenderMaterial), allDatum.Value, input))
+          if (PassFilter(newState, allDatum.Value, input) || PassFilter(oldState as RenderMaterial, allDatum.Value, input))
           {
             DocumentModified(document);
             break;
@@ -153,13 +153,13 @@ namespace IOComponents.Rhinoceros.Query
       paramMatchText.NickName = "N";
       paramMatchText.Description = "Name filter. Right-click on this parameter to set the matching method.";
       paramMatchText.Optional = true;
-      QueryRenderMaterials.inputs = new ParamDefinition[] { new ParamDefinition((IGH_Param) paramMatchText) };
+      QueryRenderMaterials.inputs = new ParamDefinition[] { new ParamDefinition(paramMatchText) };
       Param_ModelRenderMaterial paramModelRenderMaterial = new Param_ModelRenderMaterial();
       paramModelRenderMaterial.Name = "Materials";
       paramModelRenderMaterial.NickName = "M";
       paramModelRenderMaterial.Description = "The resultant list of available materials in the model.";
       paramModelRenderMaterial.Access = GH_ParamAccess.list;
-      QueryRenderMaterials.outputs = new ParamDefinition[] { new ParamDefinition((IGH_Param) paramModelRenderMaterial) };
+      QueryRenderMaterials.outputs = new ParamDefinition[] { new ParamDefinition(paramModelRenderMaterial) };
     }
   }
 }

@@ -52,15 +52,15 @@ namespace IOComponents.Rhinoceros.Query
       int index = 0;
       // The input is looked up by the name of its definition, so the Name set in the static
       // constructor has to match.
-      if (!TryGetData(DA, (inputs[index++].Param as IGH_InstanceDescription).Name, out string data))
+      if (!TryGetData(DA, inputs[index++].Param.Name, out string data))
         return;
       Param_MatchText param_MatchText = Params.Input[0] as Param_MatchText;
       // The query below is deferred, so it is enumerated inside SetDataList and therefore still
       // within this using scope.
       using (ModelManifest.EnableSynchronisedContent(ExpireOnModelEvent))
       {
-        IEnumerable<ModelRenderTexture> renderTextures = rhinoDoc.RenderTextures.Where<RenderTexture>((Func<RenderTexture, bool>) (x => PassFilter((RenderContent) x, data, param_MatchText))).Select<RenderTexture, ModelRenderTexture>((Func<RenderTexture, ModelRenderTexture>) (x => (ModelRenderTexture) x));
-        DA.SetDataList(0, (IEnumerable) renderTextures.TakeWhileIsNotEscapeKeyDown(this, 2));
+        IEnumerable<ModelRenderTexture> renderTextures = rhinoDoc.RenderTextures.Where<RenderTexture>(x => PassFilter(x, data, param_MatchText)).Select<RenderTexture, ModelRenderTexture>(x => (ModelRenderTexture) x);
+        DA.SetDataList(0, renderTextures.TakeWhileIsNotEscapeKeyDown(this, 2));
       }
     }
 
@@ -134,7 +134,7 @@ namespace IOComponents.Rhinoceros.Query
         {
           // The solution is expired if either the old or the new name matches any filter value.
           // One match is enough, so the loop stops there.
-          if (PassFilter(newState, allDatum.Value, input) || PassFilter((RenderContent) (oldState as RenderTexture), allDatum.Value, input))
+          if (PassFilter(newState, allDatum.Value, input) || PassFilter(oldState as RenderTexture, allDatum.Value, input))
           {
             DocumentModified(document);
             break;
@@ -155,13 +155,13 @@ namespace IOComponents.Rhinoceros.Query
       paramMatchText.NickName = "N";
       paramMatchText.Description = "Name filter. Right-click on this parameter to set the matching method.";
       paramMatchText.Optional = true;
-      QueryRenderTextures.inputs = new ParamDefinition[] { new ParamDefinition((IGH_Param) paramMatchText) };
+      QueryRenderTextures.inputs = new ParamDefinition[] { new ParamDefinition(paramMatchText) };
       Param_ModelRenderTexture paramModelRenderTexture = new Param_ModelRenderTexture();
       paramModelRenderTexture.Name = "Textures";
       paramModelRenderTexture.NickName = "T";
       paramModelRenderTexture.Description = "The resultant list of available textures in the model.";
       paramModelRenderTexture.Access = GH_ParamAccess.list;
-      QueryRenderTextures.outputs = new ParamDefinition[] { new ParamDefinition((IGH_Param) paramModelRenderTexture) };
+      QueryRenderTextures.outputs = new ParamDefinition[] { new ParamDefinition(paramModelRenderTexture) };
     }
   }
 }
