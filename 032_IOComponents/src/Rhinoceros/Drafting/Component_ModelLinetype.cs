@@ -246,10 +246,10 @@ namespace IOComponents.Rhinoceros.Drafting
     /// </summary>
     public override void AddedToDocument(GH_Document document)
     {
-      IGH_Param inputParam = this.Params.Input.FirstOrDefault<IGH_Param>((Func<IGH_Param, bool>) (x => x.Name == "Model Linetype"));
+      IGH_Param inputParam = this.Params.Input.FirstOrDefault<IGH_Param>(x => x.Name == "Model Linetype");
       if (inputParam != null)
         inputParam.Name = "Linetype";
-      IGH_Param outputParam = this.Params.Output.FirstOrDefault<IGH_Param>((Func<IGH_Param, bool>) (x => x.Name == "Model Linetype"));
+      IGH_Param outputParam = this.Params.Output.FirstOrDefault<IGH_Param>(x => x.Name == "Model Linetype");
       if (outputParam != null)
         outputParam.Name = "Linetype";
       base.AddedToDocument(document);
@@ -288,7 +288,7 @@ namespace IOComponents.Rhinoceros.Drafting
       this.TryGetData<DisplayScalingStyle>(DA, Component_ModelLinetype.inputs[index++].Param.Name, out scalingStyle);
       // If none of the editing inputs holds a value, the incoming linetype is passed on unchanged
       // and only taken apart into the outputs.
-      if (Component_ModelLinetype.AnyHasValue((object) name, (object) segments, (object) capStyle, (object) joinStyle, (object) width, (object) modelUnitSystem, (object) taperWidths, (object) taperPositions, (object) scalingStyle))
+      if (Component_ModelLinetype.AnyHasValue(name, segments, capStyle, joinStyle, width, modelUnitSystem, taperWidths, taperPositions, scalingStyle))
       {
         // An empty name skips this check, but it is still assigned below because it is not null.
         if (!string.IsNullOrEmpty(name) && !ModelComponent.IsValidComponentName(name))
@@ -298,12 +298,12 @@ namespace IOComponents.Rhinoceros.Drafting
         }
         // The integer is cast straight to the enum, so values outside it are rejected here rather
         // than stored.
-        if (capStyle.HasValue && !Enum.IsDefined(typeof (LineCapStyle), (object) capStyle.Value))
+        if (capStyle.HasValue && !Enum.IsDefined(typeof (LineCapStyle), capStyle.Value))
         {
           this.AddRuntimeMessage(GH_RuntimeMessageLevel.Error, $"'{capStyle.Value}' is not a valid line cap style value");
           return;
         }
-        if (joinStyle.HasValue && !Enum.IsDefined(typeof (LineJoinStyle), (object) joinStyle.Value))
+        if (joinStyle.HasValue && !Enum.IsDefined(typeof (LineJoinStyle), joinStyle.Value))
         {
           this.AddRuntimeMessage(GH_RuntimeMessageLevel.Error, $"'{joinStyle.Value}' is not a valid line join style value");
           return;
@@ -319,7 +319,7 @@ namespace IOComponents.Rhinoceros.Drafting
         if (name != null)
           attributes.Name = (ModelContentName) name;
         if (segments != null)
-          attributes.Segments = (IReadOnlyList<double>) segments.OfType<double>().ToArray<double>();
+          attributes.Segments = segments.OfType<double>().ToArray<double>();
         if (capStyle.HasValue)
           attributes.CapStyle = capStyle;
         if (joinStyle.HasValue)
@@ -334,7 +334,7 @@ namespace IOComponents.Rhinoceros.Drafting
           if (!attributes.WidthUnits.HasValue)
             attributes.WidthUnits = new ModelUnitSystem.Value?(ModelUnitSystem.Value.ModelUnits);
           attributes.Width = width;
-          attributes.TaperPoints = (IReadOnlyList<Rhino.Geometry.Point2d>) Array.Empty<Rhino.Geometry.Point2d>();
+          attributes.TaperPoints = Array.Empty<Rhino.Geometry.Point2d>();
         }
         if (taperPositions != null || taperWidths != null)
         {
@@ -346,7 +346,7 @@ namespace IOComponents.Rhinoceros.Drafting
           {
             // Each position is paired with the width at the same index. A null entry becomes NaN,
             // so both lists are passed through in full rather than cut to the shorter one.
-            source = taperPositions.ZipLongest<double?, double?, Rhino.Geometry.Point2d>((IEnumerable<double?>) taperWidths, (Func<double?, double?, Rhino.Geometry.Point2d>) ((Position, Width) => new Rhino.Geometry.Point2d(Position ?? double.NaN, Width ?? double.NaN)));
+            source = taperPositions.ZipLongest<double?, double?, Rhino.Geometry.Point2d>(taperWidths, (Position, Width) => new Rhino.Geometry.Point2d(Position ?? double.NaN, Width ?? double.NaN));
           }
           else
           {
@@ -357,15 +357,15 @@ namespace IOComponents.Rhinoceros.Drafting
               // A single width with no positions is placed at the middle of the curve, at position
               // 0.5.
               if (taperWidths.Length == 1)
-                source = (IEnumerable<Rhino.Geometry.Point2d>) new Rhino.Geometry.Point2d[1]
+                source = new Rhino.Geometry.Point2d[1]
                 {
                   new Rhino.Geometry.Point2d(0.5, taperWidths[0].Value)
                 };
               else
-                source = ((IEnumerable<double?>) taperWidths).Select<double?, Rhino.Geometry.Point2d>((Func<double?, int, Rhino.Geometry.Point2d>) ((Width, Index) => new Rhino.Geometry.Point2d(taperWidths.Length == 1 ? double.NaN : (double) Index / (double) (taperWidths.Length - 1), Width ?? double.NaN)));
+                source = taperWidths.Select<double?, Rhino.Geometry.Point2d>((Width, Index) => new Rhino.Geometry.Point2d(taperWidths.Length == 1 ? double.NaN : (double) Index / (double) (taperWidths.Length - 1), Width ?? double.NaN));
             }
           }
-          attributes.TaperPoints = (IReadOnlyList<Rhino.Geometry.Point2d>) source?.ToArray<Rhino.Geometry.Point2d>();
+          attributes.TaperPoints = source?.ToArray<Rhino.Geometry.Point2d>();
         }
         if (scalingStyle.HasValue)
           attributes.ScalingStyle = scalingStyle;
@@ -379,23 +379,23 @@ namespace IOComponents.Rhinoceros.Drafting
       // Outputs are read from the resulting linetype, so they show the values after every edit and
       // default.
       this.TrySetData<ModelContentName>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () => linetype.Name);
-      this.TrySetDataList<double>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, (Func<IEnumerable<double>>) (() => linetype.Segments));
+      this.TrySetDataList<double>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () => linetype.Segments);
       this.TrySetData<LineCapStyle?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () => linetype.CapStyle);
       this.TrySetData<LineJoinStyle?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () => linetype.JoinStyle);
       this.TrySetData<double?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () => linetype.Width);
       this.TrySetData<ModelUnitSystem.Value?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () => linetype.WidthUnits);
       // Taper points store the width in Y, matching how the points are built above.
-      this.TrySetDataList<double>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, (Func<IEnumerable<double>>) (() =>
+      this.TrySetDataList<double>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () =>
       {
         var taperPoints = linetype.TaperPoints;
-        return taperPoints == null ? (IEnumerable<double>) null : taperPoints.Select<Rhino.Geometry.Point2d, double>((Func<Rhino.Geometry.Point2d, double>) (x => x.Y));
-      }));
+        return taperPoints == null ? (IEnumerable<double>) null : taperPoints.Select<Rhino.Geometry.Point2d, double>(x => x.Y);
+      });
       // Taper positions come from X, so this output and the one above stay paired index by index.
-      this.TrySetDataList<double>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, (Func<IEnumerable<double>>) (() =>
+      this.TrySetDataList<double>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () =>
       {
         var taperPoints = linetype.TaperPoints;
-        return taperPoints == null ? (IEnumerable<double>) null : taperPoints.Select<Rhino.Geometry.Point2d, double>((Func<Rhino.Geometry.Point2d, double>) (x => x.X));
-      }));
+        return taperPoints == null ? (IEnumerable<double>) null : taperPoints.Select<Rhino.Geometry.Point2d, double>(x => x.X);
+      });
       this.TrySetData<DisplayScalingStyle?>(DA, Component_ModelLinetype.outputs[outIndex++].Param.Name, () => linetype.ScalingStyle);
     }
   }
