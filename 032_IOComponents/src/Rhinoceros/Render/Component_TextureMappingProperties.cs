@@ -138,47 +138,47 @@ namespace IOComponents.Rhinoceros.Render
       int outputIndex = 0;
       // The values are passed as delegates rather than read directly. Each one reads from the
       // final mapping, whether it was rebuilt or passed through.
-      TrySetData(DA, outputs[outputIndex++].Param.Name, (Func<ModelTextureMapping>) (() => textureMapping));
-      TrySetData(DA, outputs[outputIndex++].Param.Name, (Func<int?>) (() => textureMapping.Channel));
-      TrySetData(DA, outputs[outputIndex++].Param.Name, (Func<ModelContentName>) (() => (ModelContentName) textureMapping.Name));
-      TrySetData(DA, outputs[outputIndex++].Param.Name, (Func<Vector3d?>) (() => textureMapping.XYZOffset));
+      TrySetData(DA, outputs[outputIndex++].Param.Name, () => textureMapping);
+      TrySetData(DA, outputs[outputIndex++].Param.Name, () => textureMapping.Channel);
+      TrySetData(DA, outputs[outputIndex++].Param.Name, () => textureMapping.Name);
+      TrySetData(DA, outputs[outputIndex++].Param.Name, () => textureMapping.XYZOffset);
       // A mapping without an XYZ rotation yields an empty value here rather than zero, so a
       // missing rotation stays distinguishable from a zero rotation.
-      TrySetRadians(DA, outputs[outputIndex++].Param.Name, (Func<double?>) (() =>
+      TrySetRadians(DA, outputs[outputIndex++].Param.Name, () =>
       {
         Vector3d? xyzRotation = textureMapping.XYZRotation;
         return xyzRotation.HasValue ? new double?(xyzRotation.GetValueOrDefault().X) : new double?();
-      }));
-      TrySetRadians(DA, outputs[outputIndex++].Param.Name, (Func<double?>) (() =>
+      });
+      TrySetRadians(DA, outputs[outputIndex++].Param.Name, () =>
       {
         Vector3d? xyzRotation = textureMapping.XYZRotation;
         return xyzRotation.HasValue ? new double?(xyzRotation.GetValueOrDefault().Y) : new double?();
-      }));
-      TrySetRadians(DA, outputs[outputIndex++].Param.Name, (Func<double?>) (() =>
+      });
+      TrySetRadians(DA, outputs[outputIndex++].Param.Name, () =>
       {
         Vector3d? xyzRotation = textureMapping.XYZRotation;
         return xyzRotation.HasValue ? new double?(xyzRotation.GetValueOrDefault().Z) : new double?();
-      }));
-      TrySetData(DA, outputs[outputIndex++].Param.Name, (Func<Vector3d?>) (() => textureMapping.XYZSize));
-      TrySetData(DA, outputs[outputIndex++].Param.Name, (Func<Vector3d?>) (() => textureMapping.UVWOffset));
-      TrySetData(DA, outputs[outputIndex++].Param.Name, (Func<Vector3d?>) (() => textureMapping.UVWRepeat));
+      });
+      TrySetData(DA, outputs[outputIndex++].Param.Name, () => textureMapping.XYZSize);
+      TrySetData(DA, outputs[outputIndex++].Param.Name, () => textureMapping.UVWOffset);
+      TrySetData(DA, outputs[outputIndex++].Param.Name, () => textureMapping.UVWRepeat);
       // As with XYZ, a missing UVW rotation produces an empty output rather than zero. X, Y and Z
       // of the stored vector are reported as U, V and W.
-      TrySetRadians(DA, outputs[outputIndex++].Param.Name, (Func<double?>) (() =>
+      TrySetRadians(DA, outputs[outputIndex++].Param.Name, () =>
       {
         Vector3d? uvwRotation = textureMapping.UVWRotation;
         return uvwRotation.HasValue ? new double?(uvwRotation.GetValueOrDefault().X) : new double?();
-      }));
-      TrySetRadians(DA, outputs[outputIndex++].Param.Name, (Func<double?>) (() =>
+      });
+      TrySetRadians(DA, outputs[outputIndex++].Param.Name, () =>
       {
         Vector3d? uvwRotation = textureMapping.UVWRotation;
         return uvwRotation.HasValue ? new double?(uvwRotation.GetValueOrDefault().Y) : new double?();
-      }));
-      TrySetRadians(DA, outputs[outputIndex++].Param.Name, (Func<double?>) (() =>
+      });
+      TrySetRadians(DA, outputs[outputIndex++].Param.Name, () =>
       {
         Vector3d? uvwRotation = textureMapping.UVWRotation;
         return uvwRotation.HasValue ? new double?(uvwRotation.GetValueOrDefault().Z) : new double?();
-      }));
+      });
     }
 
     static Component_TextureMappingProperties()
@@ -188,34 +188,34 @@ namespace IOComponents.Rhinoceros.Render
       // there in the same way.
       Component_TextureMappingProperties.inputs = new ZuiComponent.ParamDefinition[13]
       {
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_ModelTextureMapping()
+        new ZuiComponent.ParamDefinition(new Param_ModelTextureMapping()
         {
           Name = "Texture Mapping",
           NickName = "Tm",
           Description = "The object texture mapping"
         }, ZuiComponent.ParamRelevance.Binding),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Integer()
+        new ZuiComponent.ParamDefinition(new Param_Integer()
         {
           Name = "Channel",
           NickName = "Ch",
           Description = "The mapping channel",
           Optional = true
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_String()
+        new ZuiComponent.ParamDefinition(new Param_String()
         {
           Name = "Name",
           NickName = "N",
           Description = "The name of the texture mapping",
           Optional = true
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Point()
+        new ZuiComponent.ParamDefinition(new Param_Point()
         {
           Name = "Position",
           NickName = "P",
           Description = "Position of the texture mapping in XYZ directions (model units)",
           Optional = true
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Number()
+        new ZuiComponent.ParamDefinition(new Param_Number()
         {
           // The X, Y, Z and U, V, W rotation inputs share these settings: an optional angle shown
           // in degrees, with the same Minimum, Maximum and Wrap validator. Keep the six
@@ -230,7 +230,7 @@ namespace IOComponents.Rhinoceros.Render
           Maximum = 1.0,
           Validate = Param_Number.Validator.Wrap
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Number()
+        new ZuiComponent.ParamDefinition(new Param_Number()
         {
           Name = "Rotation Y",
           NickName = "Ry",
@@ -242,7 +242,7 @@ namespace IOComponents.Rhinoceros.Render
           Maximum = 1.0,
           Validate = Param_Number.Validator.Wrap
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Number()
+        new ZuiComponent.ParamDefinition(new Param_Number()
         {
           Name = "Rotation Z",
           NickName = "Rz",
@@ -254,7 +254,7 @@ namespace IOComponents.Rhinoceros.Render
           Maximum = 1.0,
           Validate = Param_Number.Validator.Wrap
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new IOComponents.Rhinoceros.Params.Param_SizeVector()
+        new ZuiComponent.ParamDefinition(new IOComponents.Rhinoceros.Params.Param_SizeVector()
         {
           // Size and Repeat use Param_SizeVector, while Offset uses a plain Param_Vector. The
           // parameter type differs even though all three are stored as Vector3d values.
@@ -263,21 +263,21 @@ namespace IOComponents.Rhinoceros.Render
           Description = "Size of the texture mapping in XYZ directions (model units)",
           Optional = true
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Vector()
+        new ZuiComponent.ParamDefinition(new Param_Vector()
         {
           Name = "Offset",
           NickName = "O",
           Description = "Offset the texture mapping in UVW directions",
           Optional = true
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new IOComponents.Rhinoceros.Params.Param_SizeVector()
+        new ZuiComponent.ParamDefinition(new IOComponents.Rhinoceros.Params.Param_SizeVector()
         {
           Name = "Repeat",
           NickName = "Rp",
           Description = "Repeat the texture mapping in UVW directions",
           Optional = true
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Number()
+        new ZuiComponent.ParamDefinition(new Param_Number()
         {
           Name = "Rotation U",
           NickName = "Ru",
@@ -289,7 +289,7 @@ namespace IOComponents.Rhinoceros.Render
           Maximum = 1.0,
           Validate = Param_Number.Validator.Wrap
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Number()
+        new ZuiComponent.ParamDefinition(new Param_Number()
         {
           Name = "Rotation V",
           NickName = "Rv",
@@ -301,7 +301,7 @@ namespace IOComponents.Rhinoceros.Render
           Maximum = 1.0,
           Validate = Param_Number.Validator.Wrap
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Number()
+        new ZuiComponent.ParamDefinition(new Param_Number()
         {
           Name = "Rotation W",
           NickName = "Rw",
@@ -318,31 +318,31 @@ namespace IOComponents.Rhinoceros.Render
       // SolveInstance, which also walks it with a running index.
       Component_TextureMappingProperties.outputs = new ZuiComponent.ParamDefinition[13]
       {
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_ModelTextureMapping()
+        new ZuiComponent.ParamDefinition(new Param_ModelTextureMapping()
         {
           Name = "Texture Mapping",
           NickName = "Tm",
           Description = "The object texture mapping"
         }, ZuiComponent.ParamRelevance.Binding),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Integer()
+        new ZuiComponent.ParamDefinition(new Param_Integer()
         {
           Name = "Channel",
           NickName = "Ch",
           Description = "The mapping channel"
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_String()
+        new ZuiComponent.ParamDefinition(new Param_String()
         {
           Name = "Name",
           NickName = "N",
           Description = "The name of the texture mapping"
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Point()
+        new ZuiComponent.ParamDefinition(new Param_Point()
         {
           Name = "Position",
           NickName = "P",
           Description = "The position of the texture mapping in XYZ directions (model units)"
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Number()
+        new ZuiComponent.ParamDefinition(new Param_Number()
         {
           // Output angle parameters carry no Minimum, Maximum or validator, so they report
           // whatever rotation the mapping holds.
@@ -352,7 +352,7 @@ namespace IOComponents.Rhinoceros.Render
           AngleParameter = true,
           UseDegrees = true
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Number()
+        new ZuiComponent.ParamDefinition(new Param_Number()
         {
           Name = "Rotation Y",
           NickName = "Ry",
@@ -360,7 +360,7 @@ namespace IOComponents.Rhinoceros.Render
           AngleParameter = true,
           UseDegrees = true
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Number()
+        new ZuiComponent.ParamDefinition(new Param_Number()
         {
           Name = "Rotation Z",
           NickName = "Rz",
@@ -368,25 +368,25 @@ namespace IOComponents.Rhinoceros.Render
           AngleParameter = true,
           UseDegrees = true
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new IOComponents.Rhinoceros.Params.Param_SizeVector()
+        new ZuiComponent.ParamDefinition(new IOComponents.Rhinoceros.Params.Param_SizeVector()
         {
           Name = "Size",
           NickName = "S",
           Description = "Size of the texture mapping in XYZ directions (model units)"
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Vector()
+        new ZuiComponent.ParamDefinition(new Param_Vector()
         {
           Name = "Offset",
           NickName = "O",
           Description = "Offset the texture mapping in UVW directions"
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new IOComponents.Rhinoceros.Params.Param_SizeVector()
+        new ZuiComponent.ParamDefinition(new IOComponents.Rhinoceros.Params.Param_SizeVector()
         {
           Name = "Repeat",
           NickName = "Rp",
           Description = "Repeat the texture mapping in UVW directions"
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Number()
+        new ZuiComponent.ParamDefinition(new Param_Number()
         {
           Name = "Rotation U",
           NickName = "Ru",
@@ -394,7 +394,7 @@ namespace IOComponents.Rhinoceros.Render
           AngleParameter = true,
           UseDegrees = true
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Number()
+        new ZuiComponent.ParamDefinition(new Param_Number()
         {
           Name = "Rotation V",
           NickName = "Rv",
@@ -402,7 +402,7 @@ namespace IOComponents.Rhinoceros.Render
           AngleParameter = true,
           UseDegrees = true
         }, ZuiComponent.ParamRelevance.Primary),
-        new ZuiComponent.ParamDefinition((IGH_Param) new Param_Number()
+        new ZuiComponent.ParamDefinition(new Param_Number()
         {
           Name = "Rotation W",
           NickName = "Rw",
