@@ -307,12 +307,12 @@ namespace IOComponents.Rhinoceros.Annotations
                 TrySetData(DA, outputs[j++].Param.Name, () => dimension.Line2);
                 TrySetData(DA, outputs[j++].Param.Name, () => dimension.DimlinePoint);
                 TrySetData(DA, outputs[j++].Param.Name, () => dimension.PlainText);
-                TrySetData(DA, outputs[j++].Param.Name, () => (dimension as GH_AnnotationBase).Style);
-                TrySetData(DA, outputs[j++].Param.Name, () => (dimension as GH_AnnotationBase).Overrides?.TextSettings);
-                TrySetData(DA, outputs[j++].Param.Name, () => (dimension as GH_AnnotationBase).Overrides?.DimensionSettings);
-                TrySetData(DA, outputs[j++].Param.Name, () => (dimension as GH_AnnotationBase).Overrides?.ArrowSettings);
-                TrySetData(DA, outputs[j++].Param.Name, () => (dimension as GH_AnnotationBase).Overrides?.UnitsSettings);
-                TrySetData(DA, outputs[j++].Param.Name, () => (dimension as GH_AnnotationBase).Overrides?.ToleranceSettings);
+                TrySetData(DA, outputs[j++].Param.Name, () => dimension.Style);
+                TrySetData(DA, outputs[j++].Param.Name, () => dimension.Overrides?.TextSettings);
+                TrySetData(DA, outputs[j++].Param.Name, () => dimension.Overrides?.DimensionSettings);
+                TrySetData(DA, outputs[j++].Param.Name, () => dimension.Overrides?.ArrowSettings);
+                TrySetData(DA, outputs[j++].Param.Name, () => dimension.Overrides?.UnitsSettings);
+                TrySetData(DA, outputs[j++].Param.Name, () => dimension.Overrides?.ToleranceSettings);
             }
         }
     }

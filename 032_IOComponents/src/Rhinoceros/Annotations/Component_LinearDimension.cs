@@ -328,19 +328,19 @@ namespace IOComponents.Rhinoceros.Annotations
                 // A null here leaves the wrapper's overrides as it made them.
                 if ((object)modelAnnotationStyle != null)
                 {
-                    ((GH_AnnotationBase)dimension).Overrides = modelAnnotationStyle;
+                    dimension.Overrides = modelAnnotationStyle;
                 }
                 // A null text keeps whatever text the dimension already had, while an empty string
                 // is assigned as given.
                 if (text != null)
                 {
-                    ((GH_AnnotationBase)dimension).PlainText = text;
+                    dimension.PlainText = text;
                 }
                 // Wrapping is applied again after the text or settings change, so a wrapped
                 // dimension stays wrapped.
                 if (dimension?.Value?.TextIsWrapped == true)
                 {
-                    ((AnnotationBase)dimension.Value).WrapText();
+                    dimension.Value.WrapText();
                 }
             }
             // The dimension is null only when no input was given at all. In that case every output
@@ -366,13 +366,13 @@ namespace IOComponents.Rhinoceros.Annotations
                 TrySetData(DA, outputs[outputIndex++].Param.Name, () => ext2End);
                 // The settings outputs come from the overrides only. With no overrides they are
                 // null, even when the style defines those settings.
-                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ((GH_AnnotationBase)dimension).PlainText);
-                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ((GH_AnnotationBase)dimension).Style);
-                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.TextSettings);
-                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.DimensionSettings);
-                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.ArrowSettings);
-                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.UnitsSettings);
-                TrySetData(DA, outputs[outputIndex++].Param.Name, () => ((GH_AnnotationBase)dimension).Overrides?.ToleranceSettings);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => dimension.PlainText);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => dimension.Style);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => dimension.Overrides?.TextSettings);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => dimension.Overrides?.DimensionSettings);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => dimension.Overrides?.ArrowSettings);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => dimension.Overrides?.UnitsSettings);
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => dimension.Overrides?.ToleranceSettings);
             }
         }
     }
