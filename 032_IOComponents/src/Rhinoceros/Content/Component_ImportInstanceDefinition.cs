@@ -425,7 +425,7 @@ namespace IOComponents.Rhinoceros.Content
             {
                 // A definition is output even when nothing was loaded, carrying the name, file
                 // path and update type alone.
-                TrySetData(DA, outputs[i++].Param.Name, () => (attributes as ModelData.Attributes).ToModelData());
+                TrySetData(DA, outputs[i++].Param.Name, () => attributes.ToModelData());
             }
         }
         #endregion Solver

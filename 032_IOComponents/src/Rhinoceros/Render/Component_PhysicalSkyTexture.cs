@@ -197,7 +197,7 @@ namespace IOComponents.Rhinoceros.Render
                     // MatchData carries over whatever data the two content types share, so the
                     // setters below always target physical sky fields.
                     var t = RenderContentType.NewContentFromTypeId(ContentUuids.PhysicalSkyTextureType) as RenderTexture;
-                    (t as RenderContent).MatchData(textureAttributes.RenderTexture);
+                    t.MatchData(textureAttributes.RenderTexture);
                     textureAttributes.RenderTexture = t;
                 }
 

@@ -255,7 +255,7 @@ public class Component_SunManual : ZuiComponent
 
             // The cast selects the ModelData.Attributes conversion. If the result is not a
             // ModelRenderSun, sun becomes null and no outputs are set.
-            sun = ((ModelData.Attributes)attributes).ToModelData() as ModelRenderSun;
+            sun = attributes.ToModelData() as ModelRenderSun;
         }
 
         // Outputs
