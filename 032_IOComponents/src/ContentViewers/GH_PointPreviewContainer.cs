@@ -81,7 +81,7 @@ namespace IOComponents.ContentViewers
               G.TextRenderingHint = GH_TextRenderingConstants.GH_SmoothText;
             }
             using (SolidBrush b = new SolidBrush(Color.FromArgb(alpha, GH_GraphicsUtil.ForegroundColour(c, 150))))
-              G.DrawString(str, (Font)(font_extended ?? font), b, box, GH_TextRenderingConstants.StringFormat(StringAlignment.Center, StringAlignment.Center));
+              G.DrawString(str, font_extended ?? font, b, box, GH_TextRenderingConstants.StringFormat(StringAlignment.Center, StringAlignment.Center));
           }
         }
       }
