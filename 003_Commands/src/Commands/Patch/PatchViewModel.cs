@@ -789,8 +789,8 @@ namespace Commands.Commands.Patch
           RaisePropertyChanged();
           RaisePropertyChanged(nameof(SelectedDomainString));
           RaisePropertyChanged(nameof(RotationEnabled));
-          (_selectInputSurfaceCommand as RelayCommand)?.UpdateCanExecute();
-          (_clearInputSurfaceCommand as RelayCommand)?.UpdateCanExecute();
+          _selectInputSurfaceCommand?.UpdateCanExecute();
+          _clearInputSurfaceCommand?.UpdateCanExecute();
 
         }
       }
@@ -812,8 +812,8 @@ namespace Commands.Commands.Patch
         RaisePropertyChanged(nameof(StiffnessEnabled));
         RaisePropertyChanged(nameof(RotationEnabled));
         RaisePropertyChanged(nameof(VSpansEnabled));
-        (_selectInputSurfaceCommand as RelayCommand)?.UpdateCanExecute();
-        (_clearInputSurfaceCommand as RelayCommand)?.UpdateCanExecute();
+        _selectInputSurfaceCommand?.UpdateCanExecute();
+        _clearInputSurfaceCommand?.UpdateCanExecute();
       }
     }
 
@@ -926,8 +926,8 @@ namespace Commands.Commands.Patch
       get => Model.InputSurface;
       set {
         Model.InputSurface = value;
-        (_selectInputSurfaceCommand as RelayCommand)?.UpdateCanExecute();
-        (_clearInputSurfaceCommand as RelayCommand)?.UpdateCanExecute();
+        _selectInputSurfaceCommand?.UpdateCanExecute();
+        _clearInputSurfaceCommand?.UpdateCanExecute();
         RaisePropertyChanged();
         RaisePropertyChanged(nameof(DegreeEnabled));
         RaisePropertyChanged(nameof(USpansEnabled));
