@@ -614,7 +614,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
             {
                 var brep = extrusion.ToBrep();
                 made_deformable = brep.MakeDeformable();
-                return made_deformable ? (Rhino.Geometry.GeometryBase)brep : duplicated_geometry;
+                return made_deformable ? brep : duplicated_geometry;
             }
 
             // Curves, surfaces and SubD are converted to NURBS or brep form, which is returned
