@@ -27,7 +27,7 @@ namespace Commands.Commands.Developer
             // "Blue".
             var dialog = new OpenColorPaletteApp(6);        // default is 6 blue
             dialog.Show();
-            ((Window)dialog).Owner = RhinoEtoApp.MainWindow;
+            dialog.Owner = RhinoEtoApp.MainWindow;
             return Result.Success;
         }
 
