@@ -937,9 +937,9 @@ namespace Rhino.Runtime.Code
 
       try
       {
-        context.Profiler?.BeginStep(0u);
+        context.Profiler?.BeginStep(BuildContext.BUILD_STEP);
         Compile(context);
-        context.Profiler?.EndStep(0u);
+        context.Profiler?.EndStep(BuildContext.BUILD_STEP);
       }
       finally
       {
@@ -951,9 +951,9 @@ namespace Rhino.Runtime.Code
     {
       lock (m_cacheLock)
       {
-        context.Profiler?.BeginStep(0u);
+        context.Profiler?.BeginStep(BuildContext.BUILD_STEP);
         var binary = CompileSource(context);
-        context.Profiler?.EndStep(0u);
+        context.Profiler?.EndStep(BuildContext.BUILD_STEP);
         return binary;
       }
     }
@@ -1195,7 +1195,7 @@ namespace Rhino.Runtime.Code
       // interleave with a concurrent Debug or Profile start.
       lock (m_trackerLock)
       {
-        context.Profiler?.BeginStep(1u);
+        context.Profiler?.BeginStep(RunContext.RUN_STEP);
         BeginRun(context);
       }
 
@@ -1233,7 +1233,7 @@ namespace Rhino.Runtime.Code
         lock (m_trackerLock)
         {
           EndRun(context);
-          context.Profiler?.EndStep(1u);
+          context.Profiler?.EndStep(RunContext.RUN_STEP);
         }
         PostExecFinally(context, docState);
       }
@@ -1307,7 +1307,7 @@ namespace Rhino.Runtime.Code
     {
       lock (m_trackerLock)
       {
-        context.Profiler?.BeginStep(1u);
+        context.Profiler?.BeginStep(RunContext.RUN_STEP);
         BeginRun(context);
       }
 
@@ -1338,7 +1338,7 @@ namespace Rhino.Runtime.Code
         lock (m_trackerLock)
         {
           EndRun(context);
-          context.Profiler?.EndStep(1u);
+          context.Profiler?.EndStep(RunContext.RUN_STEP);
         }
         PostExecFinally(context, docState);
       }
@@ -1385,7 +1385,7 @@ namespace Rhino.Runtime.Code
 
       context.Inputs.ConvertAndMarsh(this);
       // The step opened here is closed in PostExec, so it brackets execution only.
-      context.Profiler?.BeginStep(2u);
+      context.Profiler?.BeginStep(RunContext.EXEC_STEP);
 
       PlatformDocumentState docState = null;
       if (context.RecordDocumentUndo)
@@ -1401,7 +1401,7 @@ namespace Rhino.Runtime.Code
 
     private void PostExec(RunContext context)
     {
-      context.Profiler?.EndStep(2u);
+      context.Profiler?.EndStep(RunContext.EXEC_STEP);
       context.Outputs.ConvertAndMarsh(this);
     }
 
