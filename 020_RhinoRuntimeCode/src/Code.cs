@@ -607,12 +607,12 @@ namespace Rhino.Runtime.Code
       entrySet = null;
       if (Environ is not null)
       {
-        var restored = QueryPackageSpecEntries();
-        if (restored.Signature == m_restoreCache?.Signature)
+        var entries = QueryPackageSpecEntries();
+        if (entries.Signature == m_restoreCache?.Signature)
           return RestoreStatus.Current;
         else
         {
-          entrySet = restored;
+          entrySet = entries;
           return RestoreStatus.Expired;
         }
       }
