@@ -521,14 +521,14 @@ namespace Rhino.Runtime.Code.Environments
       var hasProgress = progress != null;
       foreach (var entry in m_entries)
       {
-        var environs = entry.Directive.GetTargetEnviron(code);
+        var environ = entry.Directive.GetTargetEnviron(code);
         var specs = entry.Directive.ResolvePackageSpecs(resolver).ToArray();
 
         if (specs.Length > 0)
         {
           var pkgs = hasProgress
-            ? environs.AddPackages(specs, progress!).ToArray()
-            : environs.AddPackages(specs).ToArray();
+            ? environ.AddPackages(specs, progress!).ToArray()
+            : environ.AddPackages(specs).ToArray();
           results.Add(entry, pkgs);
         }
         else
