@@ -119,21 +119,21 @@ public abstract class TextEditor<TWidget, TCode> : ITextEditor where TWidget : c
     {
         // A copy of the old theme is taken before replacing it, so comparisons stay valid even if
         // the caller passed back the same instance after mutating it.
-        var prevOpts = new EditorTheme(m_theme);
+        var prevTheme = new EditorTheme(m_theme);
         m_theme = theme;
 
-        if (m_theme.Appearance is not null && prevOpts.Appearance != m_theme.Appearance)
+        if (m_theme.Appearance is not null && prevTheme.Appearance != m_theme.Appearance)
             await SetAppearance(m_theme.Appearance.Value);
 
-        if (m_theme.Font is not null && prevOpts.Font != m_theme.Font)
+        if (m_theme.Font is not null && prevTheme.Font != m_theme.Font)
             await SetFont(m_theme.Font.Value);
 
         // The four error-related colours share one setter, so a change to any of them reapplies
         // all four with a single call.
-        var errorColors = (m_theme.BackgroundReadOnly is not null && prevOpts.BackgroundReadOnly != m_theme.BackgroundReadOnly)
-            || (m_theme.ErrorMessage is not null && prevOpts.ErrorMessage != m_theme.ErrorMessage)
-            || (m_theme.ErrorMarker is not null && prevOpts.ErrorMarker != m_theme.ErrorMarker)
-            || (m_theme.ErrorLine is not null && prevOpts.ErrorLine != m_theme.ErrorLine);
+        var errorColors = (m_theme.BackgroundReadOnly is not null && prevTheme.BackgroundReadOnly != m_theme.BackgroundReadOnly)
+            || (m_theme.ErrorMessage is not null && prevTheme.ErrorMessage != m_theme.ErrorMessage)
+            || (m_theme.ErrorMarker is not null && prevTheme.ErrorMarker != m_theme.ErrorMarker)
+            || (m_theme.ErrorLine is not null && prevTheme.ErrorLine != m_theme.ErrorLine);
         if (errorColors)
             await SetErrorColors();
     }
