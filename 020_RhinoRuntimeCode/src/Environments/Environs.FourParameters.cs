@@ -249,15 +249,15 @@ namespace Rhino.Runtime.Code.Environments
     protected PackageSpecDirective CreateDirectiveOfFamily(PackageSpec pkgSpec, string pkgSpecsText)
     {
       var environSpec = new EnvironsSpec(Id.Taxon.OfFamily);
-      var environSpecText = GetDirectiveText(environSpec, pkgSpecsText);
-      return new PackageSpecDirective(this, new PackageSpecSet(environSpec, pkgSpec), environSpecText);
+      var directiveText = GetDirectiveText(environSpec, pkgSpecsText);
+      return new PackageSpecDirective(this, new PackageSpecSet(environSpec, pkgSpec), directiveText);
     }
 
     protected PackageSpecDirective CreateDirectiveOfFamily(IEnumerable<PackageSpec> pkgSpecs, string pkgSpecsText)
     {
       var environSpec = new EnvironsSpec(Id.Taxon.OfFamily);
-      var environSpecText = GetDirectiveText(environSpec, pkgSpecsText);
-      return new PackageSpecDirective(this, new PackageSpecSet(environSpec, pkgSpecs), environSpecText);
+      var directiveText = GetDirectiveText(environSpec, pkgSpecsText);
+      return new PackageSpecDirective(this, new PackageSpecSet(environSpec, pkgSpecs), directiveText);
     }
 
     /// <summary>
