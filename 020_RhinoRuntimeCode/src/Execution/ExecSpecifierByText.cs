@@ -63,12 +63,12 @@ namespace Rhino.Runtime.Code.Execution
           break;
         lineNumber++;
 
-        var maybeSpace = line.TrimEnd();
+        var trimmedLine = line.TrimEnd();
         // Each setting comes from its first matching line; later lines of the same kind fall
         // through to the remaining checks.
         if (netSpecified == false)
         {
-          Match regExMatch = s_netSpecFinder.Match(maybeSpace);
+          Match regExMatch = s_netSpecFinder.Match(trimmedLine);
           if (regExMatch != null && regExMatch.Success)
           {
             var spec = regExMatch.Groups["spec"].Value ?? string.Empty;
@@ -112,7 +112,7 @@ namespace Rhino.Runtime.Code.Execution
 
         if (!platformSpecified)
         {
-          Match platform = s_platformSpecFinder.Match(maybeSpace);
+          Match platform = s_platformSpecFinder.Match(trimmedLine);
           if (platform != null && platform.Success)
           {
             // A platform line that fails to parse is consumed, yet a later platform line can still
@@ -123,7 +123,7 @@ namespace Rhino.Runtime.Code.Execution
         }
         if (!asyncSpecified)
         {
-          Match asyncmatch = s_asyncFinder.Match(maybeSpace);
+          Match asyncmatch = s_asyncFinder.Match(trimmedLine);
           if (asyncmatch != null && asyncmatch.Success)
           {
             asyncSpecified = true;
@@ -164,7 +164,7 @@ namespace Rhino.Runtime.Code.Execution
         else
         {
           // Flag lines are only tested when the line is not an env line.
-          var regExMatch = s_flagFinder.Match(maybeSpace);
+          var regExMatch = s_flagFinder.Match(trimmedLine);
           if (regExMatch != null && regExMatch.Success)
           {
             var spec = regExMatch.Groups["flag"].Value;
