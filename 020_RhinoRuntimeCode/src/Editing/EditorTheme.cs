@@ -50,18 +50,18 @@ namespace Rhino.Runtime.Code.Editing
     public Color? ErrorLine { get; set; } = default;
 
     /// <summary>
-    /// Initializes a new instance of the of the <see cref="EditorTheme"/> structure based on the <paramref name="options"/>.
+    /// Initializes a new instance of the of the <see cref="EditorTheme"/> structure based on the <paramref name="theme"/>.
     /// </summary>
-    public EditorTheme(EditorTheme options)
+    public EditorTheme(EditorTheme theme)
     {
       // Copies every property. A new property must also be added here, in each operator, and in
       // Equals, Read and Write.
-      this.Appearance = options.Appearance;
-      this.Font = options.Font;
-      this.BackgroundReadOnly = options.BackgroundReadOnly;
-      this.ErrorMessage = options.ErrorMessage;
-      this.ErrorMarker = options.ErrorMarker;
-      this.ErrorLine = options.ErrorLine;
+      this.Appearance = theme.Appearance;
+      this.Font = theme.Font;
+      this.BackgroundReadOnly = theme.BackgroundReadOnly;
+      this.ErrorMessage = theme.ErrorMessage;
+      this.ErrorMarker = theme.ErrorMarker;
+      this.ErrorLine = theme.ErrorLine;
     }
     #region operators
     /// <summary>
