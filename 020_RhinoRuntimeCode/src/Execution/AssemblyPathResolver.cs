@@ -22,8 +22,8 @@ namespace Rhino.Runtime.Code.Execution
       if (name.EndsWith(".dll", StringComparison.OrdinalIgnoreCase) || name.EndsWith(".exe", StringComparison.OrdinalIgnoreCase))
         name = Path.GetFileNameWithoutExtension(name);
 
-      var enabled = AppDomain.CurrentDomain.GetAssemblies();
-      var loaded = enabled.FirstOrDefault(a => a.GetName().Name == name);
+      var assemblies = AppDomain.CurrentDomain.GetAssemblies();
+      var loaded = assemblies.FirstOrDefault(a => a.GetName().Name == name);
 
       if(loaded != null)
       {
