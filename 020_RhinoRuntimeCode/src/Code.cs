@@ -3051,9 +3051,9 @@ namespace Rhino.Runtime.Code
       public TextChange Set(IEnumerable<PackageSpecSet> pkgSpecSets)
       {
         var specs = new HashSet<PackageSpecEntry>();
-        foreach (var pkgSpec in pkgSpecSets)
+        foreach (var pkgSpecSet in pkgSpecSets)
         {
-          var spec = m_packageSpecifier.Specify(m_code, pkgSpec);
+          var spec = m_packageSpecifier.Specify(m_code, pkgSpecSet);
           specs.UnionWith(spec.Entries);
         }
         return Set(specs);
@@ -3066,9 +3066,9 @@ namespace Rhino.Runtime.Code
       public TextChange Set(IEnumerable<PackageSpecDirective> pkgSpecDirectives)
       {
         var specs = new HashSet<PackageSpecEntry>();
-        foreach (var pkgSpec in pkgSpecDirectives)
+        foreach (var pkgSpecDirective in pkgSpecDirectives)
         {
-          var spec = m_packageSpecifier.Specify(m_code, pkgSpec);
+          var spec = m_packageSpecifier.Specify(m_code, pkgSpecDirective);
           specs.UnionWith(spec.Entries);
         }
         return Set(specs);
