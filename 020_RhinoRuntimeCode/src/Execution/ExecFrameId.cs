@@ -69,9 +69,9 @@ namespace Rhino.Runtime.Code.Execution
         /// <summary>
         /// Copies only the name.
         /// </summary>
-        public ExecFrameId(ExecFrameId threadId)
+        public ExecFrameId(ExecFrameId frameId)
         {
-            Name = threadId.Name;
+            Name = frameId.Name;
         }
 
         #endregion
