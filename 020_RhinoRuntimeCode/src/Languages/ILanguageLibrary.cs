@@ -33,15 +33,15 @@ public interface ILanguageLibrary
 
     /// <summary>
     /// Restores the packages of the library using the
-    /// specified resolver.
+    /// specified options.
     /// </summary>
-    IEnumerable<IPackage> RestorePackages(BuildOptions resolver);
+    IEnumerable<IPackage> RestorePackages(BuildOptions options);
 
     /// <summary>
     /// Restores the packages of the library using the
-    /// specified resolver.
+    /// specified options.
     /// </summary>
-    IEnumerable<IPackage> RestorePackages(BuildOptions resolver, IProgress<ProgressReport> progress);
+    IEnumerable<IPackage> RestorePackages(BuildOptions options, IProgress<ProgressReport> progress);
 
     /// <summary>
     /// Restores the packages of the library using the
