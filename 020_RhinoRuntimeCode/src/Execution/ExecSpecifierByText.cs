@@ -167,22 +167,22 @@ namespace Rhino.Runtime.Code.Execution
           var regExMatch = s_flagFinder.Match(trimmedLine);
           if (regExMatch != null && regExMatch.Success)
           {
-            var spec = regExMatch.Groups["flag"].Value;
-            if (!string.IsNullOrWhiteSpace(spec))
+            var flag = regExMatch.Groups["flag"].Value;
+            if (!string.IsNullOrWhiteSpace(flag))
             {
               if(!hasFlags)
               {
                 hasFlags = true;
                 flagOptions = new ContextOptions();
               }
-              // The spec, including its leading "!", is passed to UnSet.
-              if(spec.StartsWith("!"))
+              // The flag, including its leading "!", is passed to UnSet.
+              if(flag.StartsWith("!"))
               {
-                flagOptions.UnSet(spec);
+                flagOptions.UnSet(flag);
               }
               else
               {
-                flagOptions.Set(spec);
+                flagOptions.Set(flag);
               }
             }
           }
