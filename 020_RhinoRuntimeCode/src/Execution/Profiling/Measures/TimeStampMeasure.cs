@@ -101,11 +101,11 @@ namespace Rhino.Runtime.Code.Execution.Profiling.Measures
             var min = TimeStamp.Zero;
             var max = TimeStamp.Zero;
 
-            var context = results.GetMeasure<ContextMeasure>();
+            var contextMeasure = results.GetMeasure<ContextMeasure>();
 
-            if(context != null)
+            if(contextMeasure != null)
             {
-                var contextRange = context.ComputeRange(results);
+                var contextRange = contextMeasure.ComputeRange(results);
 
                 if(contextRange != null)
                 {
