@@ -540,7 +540,7 @@ namespace Rhino.Runtime.Code
       // restored.
       RestoreEnviron();
 
-      var restoreProgress = progress is not null;
+      var hasProgress = progress is not null;
       var resolver        = CreatePathResolverWithStorage(options);
       var libOptions      = new LibraryBuildOptions(options) 
       {
@@ -550,7 +550,7 @@ namespace Rhino.Runtime.Code
 
       // A set, so a package required by both the script and a library is reported once.
       var restored = new HashSet<IPackage>();
-      if(restoreProgress)
+      if(hasProgress)
         m_restoreCache = entrySet.RestorePackages(this, resolver, progress);
       else
         m_restoreCache = entrySet.RestorePackages(this, resolver);
@@ -558,7 +558,7 @@ namespace Rhino.Runtime.Code
       restored.UnionWith(m_restoreCache);
       foreach (var library in Libraries)
       {
-        if(restoreProgress)
+        if(hasProgress)
           restored.UnionWith(library.RestorePackages(libOptions, progress));
         else
           restored.UnionWith(library.RestorePackages(libOptions));
