@@ -26,11 +26,11 @@ namespace Rhino.Runtime.Code.Projects
       int minor)
     {
       // Samples the clock once, so patch and build come from the same instant.
-      var build = NextBuildNumbers();
-      var patch = build.Item1;
-      var init = build.Item2;
+      var buildNumbers = NextBuildNumbers();
+      var patch = buildNumbers.Item1;
+      var build = buildNumbers.Item2;
 
-      return new ProjectVersion(major, minor, patch, init);
+      return new ProjectVersion(major, minor, patch, build);
     }
 
     #endregion
@@ -329,9 +329,9 @@ namespace Rhino.Runtime.Code.Projects
       var patch = span.Days;
       // Two-second steps keep the build within 0..43200. Example: 18:00 is 64800 seconds, and
       // 64800 / 2 = 32400.
-      var init = Convert.ToInt32(timestamp.TimeOfDay.TotalSeconds / 2.0);
+      var build = Convert.ToInt32(timestamp.TimeOfDay.TotalSeconds / 2.0);
 
-      return (patch, init);
+      return (patch, build);
     }
 
     #endregion
