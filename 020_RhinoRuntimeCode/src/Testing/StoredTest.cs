@@ -66,11 +66,11 @@ namespace Rhino.Runtime.Code.Testing
 
             // Elapsed is read before Stop. The stopwatch keeps running, so the value is taken at
             // this point.
-            var seconds = sw.Elapsed;
+            var duration = sw.Elapsed;
 
             sw.Stop();
 
-            return new TimedRunResult(result, seconds);
+            return new TimedRunResult(result, duration);
         }
 
         /// <summary>
