@@ -701,13 +701,13 @@ namespace Rhino.Runtime.Code.Registry
 
         var index = 0;
         var maximumIndex = 3;
-        var imported = Build >= 0;
+        var hasBuild = Build >= 0;
         foreach (int part in m_parts)
         {
           sb.Append(part.Equals(m_partAny) ? "*" : part.ToString());
           if (index < maximumIndex)
           {
-            if (index == maximumIndex - 1 && !imported)
+            if (index == maximumIndex - 1 && !hasBuild)
               break;
             sb.Append('.');
           }
