@@ -72,9 +72,8 @@ namespace Rhino.Runtime.Code.Logging
             {
                 var time      = DateTime.UtcNow;
                 var formatted = $"{level} {time} [RhinoCode] {message}";
-                var output    = formatted;
 
-                var bytes = Encoding.UTF8.GetBytes(output + Environment.NewLine);
+                var bytes = Encoding.UTF8.GetBytes(formatted + Environment.NewLine);
                 _logStream.Write(bytes, 0, bytes.Length);
 
                 // Handlers get the raw message and the formatted line without its newline. They
