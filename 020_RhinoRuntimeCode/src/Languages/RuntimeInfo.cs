@@ -69,8 +69,8 @@ namespace Rhino.Runtime.Code.Languages
       if (ReferenceEquals(this, obj))
         return true;
 
-      if (obj is RuntimeInfo pkg)
-        return Equals(pkg);
+      if (obj is RuntimeInfo info)
+        return Equals(info);
 
       return false;
     }
