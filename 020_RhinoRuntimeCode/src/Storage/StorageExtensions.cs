@@ -743,8 +743,8 @@ namespace Rhino.Runtime.Code.Storage
 
             // A leading '/' in the remainder is kept rather than ending the segment, so "/a/b"
             // gives "/a/".
-            var start2 = rest.StartsWith(UriSeparator, StringComparison.Ordinal) ? 1 : 0;
-            var next = rest.IndexOf(UriSeparatorChar, start2);
+            var searchStart = rest.StartsWith(UriSeparator, StringComparison.Ordinal) ? 1 : 0;
+            var next = rest.IndexOf(UriSeparatorChar, searchStart);
             if (next > -1)
                 return new Uri(prefix + rest.Substring(0, next + 1), UriKind.RelativeOrAbsolute);
             if (findNext)
