@@ -388,12 +388,12 @@ namespace Rhino.Runtime.Code.Text
 		/// Fails with null when the range has no indices, as for TextPatch.None. An end column
 		/// before the start on one line gives a negative length and is handled as a plain insert.
 		/// </summary>
-		public static bool TryPatch(this string text, TextPatch cc, out string patched)
+		public static bool TryPatch(this string text, TextPatch patch, out string patched)
 		{
-			if (text.TryGetIndexRange(cc.Range, out int i0, out int i1))
+			if (text.TryGetIndexRange(patch.Range, out int i0, out int i1))
 			{
 				var len = i1 - i0;
-				if (string.IsNullOrEmpty(cc.Text) && len > 1)
+				if (string.IsNullOrEmpty(patch.Text) && len > 1)
 				{
 					text = text.Remove(i0, len);
 				}
@@ -401,11 +401,11 @@ namespace Rhino.Runtime.Code.Text
 				{
 					len = i0 + len > text.Length ? text.Length - i0 : len;
 					text = text.Remove(i0, len);
-					text = text.Insert(i0, cc.Text);
+					text = text.Insert(i0, patch.Text);
 				}
 				else
 				{
-					text = text.Insert(i0, cc.Text);
+					text = text.Insert(i0, patch.Text);
 				}
 				patched = text;
 				return true;
@@ -563,17 +563,17 @@ namespace Rhino.Runtime.Code.Text
 			end += range.End.ColumnNumber - 1;
 
 			// check for preallocated indicies
-			var check0 = start - text.Length;
-			var check1 = end - text.Length;
-			if (check0 > 0 || check1 > 0)
+			var startExcess = start - text.Length;
+			var endExcess = end - text.Length;
+			if (startExcess > 0 || endExcess > 0)
 			{
 				startIndex = 0;
 				endIndex = 0;
 				return false;
 			}
 
-			startIndex = check0 == 0 ? text.Length : start;
-			endIndex = check1 == 0 ? text.Length : end;
+			startIndex = startExcess == 0 ? text.Length : start;
+			endIndex = endExcess == 0 ? text.Length : end;
 			return true;
 		}
 
