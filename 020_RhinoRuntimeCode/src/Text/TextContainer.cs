@@ -149,9 +149,9 @@ namespace Rhino.Runtime.Code.Text
     public TextChange Remove(string text, TextPosition position)
     {
       if (TryGetIndex(position, out var index)
-        && TryGetPosition(index + text.Length, out var xformedEnd))
+        && TryGetPosition(index + text.Length, out var end))
       {
-        return Set(TextPatch.Remove(position, xformedEnd));
+        return Set(TextPatch.Remove(position, end));
       }
       else
       {
