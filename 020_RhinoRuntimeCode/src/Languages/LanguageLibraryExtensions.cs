@@ -111,8 +111,8 @@ public static class LanguageLibraryExtensions
     // A new GUID per compile makes the assembly name unique. For example, a library named "Geo"
     // gives "Geo_" followed by 32 lowercase hex digits with no dashes.
     var guid = Guid.NewGuid();
-    var guidHash = guid.ToString().ToLower().Replace("-", string.Empty);
-    var assemblyName = library.Name + "_" + guidHash;
+    var guidHex = guid.ToString().ToLower().Replace("-", string.Empty);
+    var assemblyName = library.Name + "_" + guidHex;
     var assemblyVersion = ProjectVersion.NextBuildOf(0, 1).ToVersion();
     var targetFramework = context.TargetFramework;
 
