@@ -70,7 +70,7 @@ namespace Rhino.Runtime.Code.Languages.Python
     /// </summary>
     public static bool TryFindLibrary(out string path, out Version version)
     {
-      var name = new Regex(@"libpython(?<major>3)\.(?<minor>\d+)\.so(\.[\d.]+)?$");
+      var namePattern = new Regex(@"libpython(?<major>3)\.(?<minor>\d+)\.so(\.[\d.]+)?$");
       var candidates = new List<string>();
       var given = Environment.GetEnvironmentVariable(PYTHON_DLL_VARIABLE);
       if (!string.IsNullOrEmpty(given))
@@ -80,7 +80,7 @@ namespace Rhino.Runtime.Code.Languages.Python
 
       foreach (var candidate in candidates)
       {
-        var match = name.Match(Path.GetFileName(candidate));
+        var match = namePattern.Match(Path.GetFileName(candidate));
         if (File.Exists(candidate) && match.Success)
         {
           path = candidate;
