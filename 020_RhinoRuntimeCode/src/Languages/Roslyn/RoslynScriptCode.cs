@@ -82,8 +82,7 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
       if (IsCached(context))
         return;
 
-      string text = Text;
-      var source = GetSource(text);
+      var source = GetSource(Text);
       var assemblyName = $"RhinoCodeScript_{Id:N}_{DateTime.Now.Ticks}";
       if (!TryCompile(assemblyName, source, GetCompileReferences(context).ToList(), context, out var data, out var diagnosis))
       {
