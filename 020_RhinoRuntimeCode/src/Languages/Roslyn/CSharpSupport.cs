@@ -95,8 +95,7 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
 
     static SemanticModel GetModel(CSharpScriptCode code, out SyntaxNode root)
     {
-      string text = code.Text;
-      var tree = CSharpSyntaxTree.ParseText(text, new CSharpParseOptions(LanguageVersion.Latest, kind: SourceCodeKind.Script));
+      var tree = CSharpSyntaxTree.ParseText(code.Text, new CSharpParseOptions(LanguageVersion.Latest, kind: SourceCodeKind.Script));
       root = tree.GetRoot();
       var compilation = CSharpCompilation.CreateScriptCompilation(
         "completion", tree, GetReferences(),
