@@ -149,8 +149,8 @@ namespace Rhino.Runtime.Code
                 return;
             }
 
-            using var sourcesReader = writer.ToArray<TResource>();
-            sourcesReader.WriteArray(m_resources);
+            using var resourcesWriter = writer.ToArray<TResource>();
+            resourcesWriter.WriteArray(m_resources);
         }
 
         #endregion
