@@ -42,8 +42,8 @@ namespace Rhino.Runtime.Code.Languages
       {
         // A new Access is made per call because Release disposes its mutex, so one instance serves
         // exactly one Execute.
-        var a = new Access(id);
-        return a.Execute(task);
+        var access = new Access(id);
+        return access.Execute(task);
       }
 
       /// <summary>
@@ -53,8 +53,8 @@ namespace Rhino.Runtime.Code.Languages
       /// <param name="task">The module task to perform.</param>
       public static void Run(string id, Action<bool, bool> task)
       {
-        var b = new Access(id);
-        b.Execute(
+        var access = new Access(id);
+        access.Execute(
           (f, a) =>
           {
             task(f, a);
