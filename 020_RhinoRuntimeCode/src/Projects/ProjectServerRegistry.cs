@@ -44,12 +44,12 @@ namespace Rhino.Runtime.Code.Projects
 
     #region Query
 
-    public override ProjectServerRegistry WherePasses(ProjectServerSpec siteSpec)
+    public override ProjectServerRegistry WherePasses(ProjectServerSpec serverSpec)
     {
-      if(siteSpec is null) { throw new ArgumentNullException(nameof(siteSpec)); }
+      if(serverSpec is null) { throw new ArgumentNullException(nameof(serverSpec)); }
       // Each key was stored as its server's Id, so ToDictionary cannot hit a duplicate key here.
       return new ProjectServerRegistry(m_registry.Values
-        .Where(s => siteSpec.Matches(s.Id))
+        .Where(s => serverSpec.Matches(s.Id))
         .ToDictionary(s => s.Id));
     }
 
@@ -136,12 +136,12 @@ namespace Rhino.Runtime.Code.Projects
     }
 
     /// <summary>
-    /// Because this is an iterator, a null siteSpec throws from WherePasses only on first
+    /// Because this is an iterator, a null serverSpec throws from WherePasses only on first
     /// enumeration, not at the call.
     /// </summary>
-    public IEnumerable<Param> GetArguments(ProjectServerSpec siteSpec, LanguageSpec spec)
+    public IEnumerable<Param> GetArguments(ProjectServerSpec serverSpec, LanguageSpec spec)
     {
-      foreach(var item in WherePasses(siteSpec))
+      foreach(var item in WherePasses(serverSpec))
       {
         foreach(var param in item.GetArguments(spec))
         {
@@ -150,9 +150,9 @@ namespace Rhino.Runtime.Code.Projects
       }
     }
 
-    public IEnumerable<Param> GetArguments(ProjectServerSpec siteSpec, IProject project, Code code)
+    public IEnumerable<Param> GetArguments(ProjectServerSpec serverSpec, IProject project, Code code)
     {
-      foreach(var item in WherePasses(siteSpec))
+      foreach(var item in WherePasses(serverSpec))
       {
         foreach(var param in item.GetArguments(project, code))
         {
