@@ -48,7 +48,7 @@ namespace Rhino.Runtime.Code.Languages
         {
           // Only the first 32 lines are scanned, counted from TextPosition.Start.LineNumber, so a
           // header placed further down is never found.
-          if (lineNumber >= 32)
+          if (lineNumber >= MAX_LINES)
             break;
 
           // Trailing whitespace is trimmed so the end anchor still matches; at least one space

@@ -101,7 +101,7 @@ namespace Rhino.Runtime.Code.Languages
         var ln = TextPosition.Start.LineNumber;
         foreach (var line in text.ToLinesLazy())
         {
-          if (ln >= 32) // exit after 32 lines
+          if (ln >= MAX_LINES) // exit after 32 lines
             break;
 
           // TrimEnd drops trailing whitespace, including any carriage return left on the line, so

@@ -34,7 +34,7 @@ namespace Rhino.Runtime.Code.Languages
     /// <param name="finder">The regular expression.</param>
     /// <param name="spec">The language specification.</param>
     /// <exception cref="ArgumentNullException">finder or spec</exception>
-    public TextLineLanguageSpecifier(Regex finder, LanguageSpec spec) : this (finder, spec, 32)
+    public TextLineLanguageSpecifier(Regex finder, LanguageSpec spec) : this (finder, spec, MAX_LINES)
     { }
 
     /// <summary>
