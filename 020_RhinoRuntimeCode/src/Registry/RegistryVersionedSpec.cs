@@ -686,8 +686,8 @@ namespace Rhino.Runtime.Code.Registry
         // System.Version has no wildcard, so a wildcard major or minor becomes 0. A wildcard patch
         // gives a two-part version and a wildcard build a three-part one: 1.*.*.* gives 1.0, and
         // 1.2.3.* gives 1.2.3.
-        var major = Major == -1 ? 0 : Major;
-        var minor = Minor == -1 ? 0 : Minor;
+        var major = Major == partAny ? 0 : Major;
+        var minor = Minor == partAny ? 0 : Minor;
 
         if (Patch >= 0)
           return Build >= 0 ? new Version(major, minor, Patch, Build) : new Version(major, minor, Patch);
