@@ -50,14 +50,14 @@ namespace Rhino.Runtime.Code.Languages
         /// Constructs a new <see cref="LanguageRegistryEntryQuery"/>, initially with a collection
         /// of entries matching the provided query.
         /// </summary>
-        /// <param name="querySpecs"><see cref="LanguageRegistryEntryQuery"/> whose satisfying entries are to filter this query to by default.</param>
+        /// <param name="query"><see cref="LanguageRegistryEntryQuery"/> whose satisfying entries are to filter this query to by default.</param>
         /// <param name="resolver">The <see cref="ILanguageResolver"/> the query should use by default in queries for 
         /// which no resolver is explicitly provided.</param>
-        public LanguageRegistryEntryQuery(ILanguageResolver resolver, LanguageRegistryEntryQuery querySpecs)
+        public LanguageRegistryEntryQuery(ILanguageResolver resolver, LanguageRegistryEntryQuery query)
         {
-            // Only the entries of querySpecs are copied; its Resolver is ignored in favour of the
+            // Only the entries of query are copied; its Resolver is ignored in favour of the
             // one passed here.
-            m_entries = new HashSet<LanguageRegistryEntry>(querySpecs.m_entries);
+            m_entries = new HashSet<LanguageRegistryEntry>(query.m_entries);
             Resolver = resolver;
         }
         /// <summary>
