@@ -44,9 +44,9 @@ namespace Rhino.Runtime.Code.Platform {
       if (host is null || host == default(Host)) return false;
       // An empty Name matches every host. Otherwise names compare case-insensitively, so "rhino"
       // matches "Rhino". Only name and version are compared here.
-      var isMatch = string.IsNullOrEmpty(Name) || Name.Equals(host.Name, StringComparison.InvariantCultureIgnoreCase);
+      var nameMatch = string.IsNullOrEmpty(Name) || Name.Equals(host.Name, StringComparison.InvariantCultureIgnoreCase);
       var versionMatch = Version.Matches(host.Version);
-      return isMatch && versionMatch;
+      return nameMatch && versionMatch;
     }
 
     public static bool operator !=(HostSpec left, HostSpec right) { return !(left == right); }
