@@ -301,7 +301,7 @@ namespace Rhino.Runtime.Code.Projects
     protected PackageVersion ResetBuildVersion(int patch, int build)
     {
       // Made through the parameterless constructor, so its own BuildVersion stays Zero.
-      var version = new ProjectVersion
+      return new ProjectVersion
       {
         m_spec = PackageVersionSpec.ToVersionString(Major, Minor, patch, PreRelease, build),
         Major = Major,
@@ -310,8 +310,6 @@ namespace Rhino.Runtime.Code.Projects
         PreRelease = PreRelease,
         Build = build
       };
-
-      return version;
     }
 
     /// <summary>
