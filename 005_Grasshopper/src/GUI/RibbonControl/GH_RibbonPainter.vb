@@ -112,10 +112,10 @@ Namespace Grasshopper.GUI.Ribbon
     ''' Rounds only the top corners. The bottom edge stays straight.
     ''' </summary>
     Public Shared Function DropDownBar(ByVal rec As Rectangle) As GraphicsPath
-      Dim d_iam As Integer = 2 * PanelCornerRadius
+      Dim diameter As Integer = 2 * PanelCornerRadius
       Dim gp As New GraphicsPath
-      gp.AddArc(rec.X, rec.Y, d_iam, d_iam, 180, 90)
-      gp.AddArc(rec.Right - d_iam, rec.Y, d_iam, d_iam, 270, 90)
+      gp.AddArc(rec.X, rec.Y, diameter, diameter, 180, 90)
+      gp.AddArc(rec.Right - diameter, rec.Y, diameter, diameter, 270, 90)
       gp.AddLine(rec.Right, rec.Bottom, rec.X, rec.Bottom)
       gp.CloseAllFigures()
       Return gp
