@@ -99,15 +99,15 @@ Namespace Grasshopper.GUI.Canvas.Interaction
       'If View hasn't changed, exit asap.
       If fz_new.Equals(sender.Viewport.Zoom) Then Return GH_ObjectResponse.Ignore
 
-      Dim tfar_new As Vector2f = _target
+      Dim target_new As Vector2f = _target
       ' Example: going from zoom 1 to 2 turns an offset of (-200, -100) into (-400, -200), so the
       ' anchor point keeps its screen position.
       Dim scale As Single = fz_new / _zoomOriginal
 
-      tfar_new.X *= scale
-      tfar_new.Y *= scale
+      target_new.X *= scale
+      target_new.Y *= scale
 
-      sender.Viewport.Target = New Drawing.Point(Convert.ToInt32(_anchor.X + tfar_new.X), Convert.ToInt32(_anchor.Y + tfar_new.Y))
+      sender.Viewport.Target = New Drawing.Point(Convert.ToInt32(_anchor.X + target_new.X), Convert.ToInt32(_anchor.Y + target_new.Y))
 
       sender.Viewport.Zoom = fz_new
       sender.OnViewportChanged()
