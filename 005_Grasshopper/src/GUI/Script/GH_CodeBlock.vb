@@ -213,7 +213,7 @@ Namespace Grasshopper.GUI.Script
     ''' </summary>
     ''' <returns>Number of merged code block</returns>
     Public Function MergeConsecutiveBlocks() As Integer
-      Dim cout_before As Integer = Me.Count
+      Dim count_before As Integer = Me.Count
       ' The list is copied before Clear, because the loop reads the old blocks while refilling Me.
       Dim blocks As New List(Of GH_CodeBlock)(Me)
       Me.Clear()
@@ -233,7 +233,7 @@ Namespace Grasshopper.GUI.Script
       Next
 
       ' Returns 0 for an empty list or when no neighbours share a flag.
-      Return cout_before - Me.Count
+      Return count_before - Me.Count
     End Function
 
 #End Region
