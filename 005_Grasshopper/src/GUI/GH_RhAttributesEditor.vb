@@ -211,15 +211,15 @@ Public Class GH_RhAttributesEditor
   End Sub
 
   Private Sub pnlPicker_Paint(sender As Object, e As PaintEventArgs) Handles pnlPicker.Paint
-    Dim colour As Brush = New SolidBrush(m_color_override)
+    Dim brush As Brush = New SolidBrush(m_color_override)
     ' The hatch shows that the object colour is not used.
     If (chkLayerColour.Checked) Then
-      colour.Dispose()
-      colour = New HatchBrush(HatchStyle.WideDownwardDiagonal, SystemColors.ControlDark, SystemColors.Control)
+      brush.Dispose()
+      brush = New HatchBrush(HatchStyle.WideDownwardDiagonal, SystemColors.ControlDark, SystemColors.Control)
     End If
 
-    e.Graphics.FillRectangle(colour, pnlColour.ClientRectangle)
-    colour.Dispose()
+    e.Graphics.FillRectangle(brush, pnlColour.ClientRectangle)
+    brush.Dispose()
     GH_GraphicsUtil.ShadowRectangle(e.Graphics, pnlPicker.ClientRectangle, 5, 50)
   End Sub
 

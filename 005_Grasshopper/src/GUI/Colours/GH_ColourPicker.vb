@@ -903,7 +903,7 @@ Partial Public Class GH_ColourPicker
     Private Sub DrawModeFields(e As PaintEventArgs)
         Dim recRGB As Rectangle = Me.RGBModeField
         Dim recHSV As Rectangle = Me.HSVModeField
-        Dim bkColor As New SolidBrush(Color.FromArgb(150, 120, 120, 220))
+        Dim bkBrush As New SolidBrush(Color.FromArgb(150, 120, 120, 220))
         Dim bkPen As New Pen(Color.FromArgb(50, 50, 150))
 
         Select Case Me.Mode
@@ -912,13 +912,13 @@ Partial Public Class GH_ColourPicker
                 ' keeps the outline inside the 20×20 cell.
                 recRGB.Width -= 1
                 recRGB.Height -= 1
-                e.Graphics.FillRectangle(bkColor, recRGB)
+                e.Graphics.FillRectangle(bkBrush, recRGB)
                 e.Graphics.DrawRectangle(bkPen, recRGB)
 
             Case GH_ColourPickerMode.HSV
                 recHSV.Width -= 1
                 recHSV.Height -= 1
-                e.Graphics.FillRectangle(bkColor, recHSV)
+                e.Graphics.FillRectangle(bkBrush, recHSV)
                 e.Graphics.DrawRectangle(bkPen, recHSV)
         End Select
 
@@ -932,7 +932,7 @@ Partial Public Class GH_ColourPicker
         e.Graphics.DrawImage(bmpHSV, recHSV.X, recHSV.Y, bmpHSV.Width, bmpHSV.Height)
         bmpHSV.Dispose()
 
-        bkColor.Dispose()
+        bkBrush.Dispose()
         bkPen.Dispose()
     End Sub
     Private Sub DrawColourSquare(rec As Rectangle, colour As Color, g As Graphics)

@@ -677,15 +677,15 @@ Namespace Grasshopper.GUI.RemotePanel
       e.Graphics.Clear(RcpItem.RhinoColour(PaintColor.PanelBackground))
 
       If _layout Is Nothing Then
-        Dim color As New SolidBrush(GH_GraphicsUtil.OffsetColour(BackColor, -100))
-        e.Graphics.DrawString("No document loaded", Font, color, ClientRectangle, GH_TextRenderingConstants.CenterCenter)
-        color.Dispose()
+        Dim brush As New SolidBrush(GH_GraphicsUtil.OffsetColour(BackColor, -100))
+        e.Graphics.DrawString("No document loaded", Font, brush, ClientRectangle, GH_TextRenderingConstants.CenterCenter)
+        brush.Dispose()
         Return
       End If
       If _layout.Count = 0 Then
-        Dim color As New SolidBrush(GH_GraphicsUtil.OffsetColour(BackColor, -100))
-        e.Graphics.DrawString("No RCP layout", Font, color, ClientRectangle, GH_TextRenderingConstants.CenterCenter)
-        color.Dispose()
+        Dim brush As New SolidBrush(GH_GraphicsUtil.OffsetColour(BackColor, -100))
+        e.Graphics.DrawString("No RCP layout", Font, brush, ClientRectangle, GH_TextRenderingConstants.CenterCenter)
+        brush.Dispose()
         Return
       End If
 
