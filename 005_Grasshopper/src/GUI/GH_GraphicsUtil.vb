@@ -386,24 +386,24 @@ Namespace Grasshopper.GUI
     End Sub
     Public Shared Sub EtchFadingHorizontal(g As Graphics, x0 As Integer, x1 As Integer, y As Integer, Optional alphaLight As Integer = 200, Optional alphaDark As Integer = 35)
       Dim box = Rectangle.FromLTRB(x0, y - 1, x1, y + 1)
-      Dim brushLight As New LinearGradientBrush(box, Color.FromArgb(0, Color.Black), Color.FromArgb(alphaDark, Color.Black), LinearGradientMode.Horizontal)
-      Dim brushDark As New LinearGradientBrush(box, Color.FromArgb(0, Color.White), Color.FromArgb(alphaLight, Color.White), LinearGradientMode.Horizontal)
-      brushLight.WrapMode = WrapMode.TileFlipXY
+      Dim brushDark As New LinearGradientBrush(box, Color.FromArgb(0, Color.Black), Color.FromArgb(alphaDark, Color.Black), LinearGradientMode.Horizontal)
+      Dim brushLight As New LinearGradientBrush(box, Color.FromArgb(0, Color.White), Color.FromArgb(alphaLight, Color.White), LinearGradientMode.Horizontal)
       brushDark.WrapMode = WrapMode.TileFlipXY
+      brushLight.WrapMode = WrapMode.TileFlipXY
       ' Bell-shaped gradients peak mid-span and fade to zero at both ends. TileFlipXY avoids seams
       ' for pixels outside the brush box.
-      brushLight.SetSigmaBellShape(0.5F)
       brushDark.SetSigmaBellShape(0.5F)
-      Dim penLight As New Pen(brushLight)
+      brushLight.SetSigmaBellShape(0.5F)
       Dim penDark As New Pen(brushDark)
+      Dim penLight As New Pen(brushLight)
       ' The black gradient (alphaDark) is drawn on row y-1 and the white one (alphaLight) on row
       ' y.
-      g.DrawLine(penLight, x0, y - 1, x1, y - 1)
-      g.DrawLine(penDark, x0, y - 0, x1, y - 0)
-      penLight.Dispose()
+      g.DrawLine(penDark, x0, y - 1, x1, y - 1)
+      g.DrawLine(penLight, x0, y - 0, x1, y - 0)
       penDark.Dispose()
-      brushLight.Dispose()
+      penLight.Dispose()
       brushDark.Dispose()
+      brushLight.Dispose()
     End Sub
     Public Shared Sub EtchVertical(g As Graphics, x As Single, y0 As Single, y1 As Single, Optional alpha As Integer = 50)
       EtchVertical(g, Convert.ToInt32(x), Convert.ToInt32(y0), Convert.ToInt32(y1), alpha)
@@ -422,18 +422,18 @@ Namespace Grasshopper.GUI
     ''' </summary>
     Public Shared Sub EtchFadingVertical(g As Graphics, y0 As Integer, y1 As Integer, x As Integer, Optional alphaLight As Integer = 200, Optional alphaDark As Integer = 80)
       Dim box = Rectangle.FromLTRB(x - 1, y0, x + 1, y1)
-      Dim brushLight As New LinearGradientBrush(box, Color.FromArgb(0, Color.Black), Color.FromArgb(alphaDark, Color.Black), LinearGradientMode.Vertical)
-      Dim brushDark As New LinearGradientBrush(box, Color.FromArgb(0, Color.White), Color.FromArgb(alphaLight, Color.White), LinearGradientMode.Vertical)
-      brushLight.WrapMode = WrapMode.TileFlipXY
+      Dim brushDark As New LinearGradientBrush(box, Color.FromArgb(0, Color.Black), Color.FromArgb(alphaDark, Color.Black), LinearGradientMode.Vertical)
+      Dim brushLight As New LinearGradientBrush(box, Color.FromArgb(0, Color.White), Color.FromArgb(alphaLight, Color.White), LinearGradientMode.Vertical)
       brushDark.WrapMode = WrapMode.TileFlipXY
-      brushLight.SetSigmaBellShape(0.5F)
+      brushLight.WrapMode = WrapMode.TileFlipXY
       brushDark.SetSigmaBellShape(0.5F)
-      Dim penLight As New Pen(brushLight)
+      brushLight.SetSigmaBellShape(0.5F)
       Dim penDark As New Pen(brushDark)
-      g.DrawLine(penLight, x - 1, y0, x - 1, y1)
-      g.DrawLine(penDark, x - 0, y0, x - 0, y1)
-      penLight.Dispose()
+      Dim penLight As New Pen(brushLight)
+      g.DrawLine(penDark, x - 1, y0, x - 1, y1)
+      g.DrawLine(penLight, x - 0, y0, x - 0, y1)
       penDark.Dispose()
+      penLight.Dispose()
       brushLight.Dispose()
       brushDark.Dispose()
     End Sub
