@@ -53,12 +53,12 @@ Partial Public Class GH_DocumentEditor
       Me.Width = tw
       Me.Height = th + th_txt + Global_Proc.UiAdjust(8)
 
-      Dim bvd As New Panel
-      bvd.Dock = DockStyle.Top
-      bvd.Height = th
-      bvd.BackgroundImage = Thumbnail
-      bvd.BackgroundImageLayout = ImageLayout.Zoom
-      bvd.Cursor = Cursors.Hand
+      Dim thumbnailPanel As New Panel
+      thumbnailPanel.Dock = DockStyle.Top
+      thumbnailPanel.Height = th
+      thumbnailPanel.BackgroundImage = Thumbnail
+      thumbnailPanel.BackgroundImageLayout = ImageLayout.Zoom
+      thumbnailPanel.Cursor = Cursors.Hand
 
       Dim lbl As New Label
       lbl.Height = th_txt
@@ -68,9 +68,9 @@ Partial Public Class GH_DocumentEditor
 
       ' Dock Top lays out the last added control first, so the thumbnail ends up above the label.
       Me.Controls.Add(lbl)
-      Me.Controls.Add(bvd)
+      Me.Controls.Add(thumbnailPanel)
 
-      AddHandler bvd.Click, AddressOf PanelClick
+      AddHandler thumbnailPanel.Click, AddressOf PanelClick
     End Sub
 
     Public ReadOnly Property FilePath As String
