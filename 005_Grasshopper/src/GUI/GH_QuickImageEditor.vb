@@ -1282,11 +1282,11 @@ Partial Public Class GH_QuickImageEditor
 
       ' The whole image is blurred, greyed and reduced in contrast first. The focus region is then
       ' redrawn sharp from CanvasImage, clipped to the polygon.
-      Dim z As New GH_MemoryBitmap(img)
-      z.Filter_Blur(FocusBlurring, FocusBlurWeight0, FocusBlurWeight1)
-      z.Filter_GreyScale(FocusGreyscale)
-      z.Filter_Contrast(GH_BitmapChannel.RGB, FocusContrast)
-      z.Release(True)
+      Dim mem As New GH_MemoryBitmap(img)
+      mem.Filter_Blur(FocusBlurring, FocusBlurWeight0, FocusBlurWeight1)
+      mem.Filter_GreyScale(FocusGreyscale)
+      mem.Filter_Contrast(GH_BitmapChannel.RGB, FocusContrast)
+      mem.Release(True)
 
       ' The shadow goes down before the sharp redraw, so it shows only where it falls outside the
       ' polygon. The white frame is drawn last, over both.
@@ -1384,22 +1384,22 @@ Partial Public Class GH_QuickImageEditor
     ' the interior.
     Dim shadowPen = New Pen(shadowColor, CSng(FrameWidth - 2))
     Dim shadowBrush = New SolidBrush(shadowColor)
-    Dim row = DirectCast(framePath.Clone(), GraphicsPath)
-    Dim fw = New System.Drawing.Drawing2D.Matrix()
-    fw.Translate(2.0F, 2.0F)
-    row.Transform(fw)
+    Dim shadowPath = DirectCast(framePath.Clone(), GraphicsPath)
+    Dim offset = New System.Drawing.Drawing2D.Matrix()
+    offset.Translate(2.0F, 2.0F)
+    shadowPath.Transform(offset)
     g.Clear(Color.Transparent)
-    g.FillPath(shadowBrush, row)
-    g.DrawPath(shadowPen, row)
-    fw.Dispose()
-    row.Dispose()
+    g.FillPath(shadowBrush, shadowPath)
+    g.DrawPath(shadowPen, shadowPath)
+    offset.Dispose()
+    shadowPath.Dispose()
     shadowPen.Dispose()
     shadowBrush.Dispose()
     g.Dispose()
 
-    Dim z = New GH_MemoryBitmap(mask)
-    z.Filter_Blur(ShadowBlurring)
-    z.Release(True)
+    Dim mem = New GH_MemoryBitmap(mask)
+    mem.Filter_Blur(ShadowBlurring)
+    mem.Release(True)
 
     canvas.DrawImage(mask, 0, 0, mask.Width, mask.Height)
     mask.Dispose()
