@@ -154,19 +154,19 @@ Namespace Grasshopper.GUI.RemotePanel
       Dim cu_left As Int32 = bounds.Left
       Dim cu_right As Int32 = bounds.Right
 
-      Dim all_tops(0 To _layout.Count - 1) As Int32
+      Dim all_indices(0 To _layout.Count - 1) As Int32
       Dim all_keys(0 To _layout.Count - 1) As Int32
       For i As Int32 = 0 To _layout.Count - 1
-        all_tops(i) = i
+        all_indices(i) = i
         ' Each group is sorted by its vertical midpoint, so a group's current position decides its
         ' slot. The dragged group is moved freely during a drag, which is how it gets reordered.
         ' For example, Y = 40 and Height = 30 give a key of 55. Array.Sort is not stable, so two
         ' groups with equal midpoints may come out in either order.
         all_keys(i) = _layout(i).Bounds.Y + Convert.ToInt32(0.5 * _layout(i).Bounds.Height)
       Next
-      Array.Sort(all_keys, all_tops)
+      Array.Sort(all_keys, all_indices)
 
-      For Each index As Int32 In all_tops
+      For Each index As Int32 In all_indices
         Dim group = _layout(index)
         ' The dragged group is not stacked. Unless the drop would delete it, a gap of
         ' GroupInsertSpace is reserved at its sorted slot, and the hint drawn there is 2 px
