@@ -158,7 +158,7 @@ Namespace Grasshopper.GUI.Base
 
       ' These hold 1/π and 1/(2π). Longitude 0..2π scales to 0..1. Latitude −π/2..π/2 is shifted
       ' to 0..π and scaled to 0..1, so the equator gives v = 0.5.
-      Dim _3Over2Pi As Double = 0.3183098861837907
+      Dim OverPi As Double = 0.3183098861837907
       Dim Over2Pi As Double = 0.15915494309189535
       Dim PiOver2 As Double = Math.PI / 2.0
 
@@ -171,7 +171,7 @@ Namespace Grasshopper.GUI.Base
 
         u *= Over2Pi
         v += PiOver2
-        v *= _3Over2Pi
+        v *= OverPi
 
         m.VertexColors.Add(ColourAt(u, v))
       Next
