@@ -743,19 +743,19 @@ Namespace Grasshopper.Rhinoceros.Annotations
       End Property
       Protected Overrides Function SubPushContent(modelContent As ModelAnnotationStyle, context As PushContentContext, ByRef externalId As String) As Boolean
         Dim permissions = context.Permisions
-        Dim primary = permissions.HasFlag(PushContentPermissions.Modify)
+        Dim modify = permissions.HasFlag(PushContentPermissions.Modify)
         ' The runtime id is used only when Locate is granted and the context holds no batch for
         ' annotation styles. Otherwise id stays empty, and lookup and creation rely on the name
         ' alone.
-        Dim batch = permissions.HasFlag(PushContentPermissions.Locate) AndAlso context.Batch(Me.ContentType).IsDefault
+        Dim locate = permissions.HasFlag(PushContentPermissions.Locate) AndAlso context.Batch(Me.ContentType).IsDefault
         Dim path As ModelContentName = context.Path(modelContent)
 
         'dynamic content
-        Dim id = If(batch, modelContent.RuntimeId(context.Target), New Guid?())
+        Dim id = If(locate, modelContent.RuntimeId(context.Target), New Guid?())
 
         Dim content As DimensionStyle = Nothing
         If permissions.HasFlag(PushContentPermissions.Find) Then
-          If primary AndAlso id.HasValue Then
+          If modify AndAlso id.HasValue Then
             ' An explicit empty runtime id fails the push instead of falling back to a name
             ' search.
             If id.Value = Guid.Empty Then Return False
@@ -796,9 +796,9 @@ AfterFind:
           Dim index = context.Target.DimStyles.Add(content, False)
           ' A negative index means the table rejected the style, so the push fails.
           If index < 0 Then Return False
-          ' A style just added is treated as primary, so its settings are written below even when
+          ' A style just added is marked for modify, so its settings are written below even when
           ' Modify was not granted.
-          primary = True
+          modify = True
           content = context.Target.DimStyles(index)
           ' The new style is tracked under this context's tracking id, which selects default
           ' equivalence and a rebuild on the comparison below.
@@ -806,9 +806,9 @@ AfterFind:
         End If
         ' Reference styles are left untouched. They are an error only for a primary context;
         ' otherwise the existing style's id is returned as is.
-        If content IsNot Nothing AndAlso primary AndAlso content.IsReference Then
+        If content IsNot Nothing AndAlso modify AndAlso content.IsReference Then
           If context.Primary Then Return context.Error("Reference content is read-only")
-        ElseIf content IsNot Nothing AndAlso primary Then
+        ElseIf content IsNot Nothing AndAlso modify Then
           ' A style tracked under this context's tracking id is compared with default equivalence
           ' and rebuilt from a fresh DimensionStyle. Any other style is compared with alike
           ' equivalence, and only the set values are written onto it, so its other fields are
@@ -830,26 +830,26 @@ AfterFind:
               ' target, so the style points at blocks that exist there. A block that fails to push
               ' fails the whole style push.
               If modelContent.ArrowSettings.Arrow1 IsNot Nothing AndAlso content.ArrowType1 = Rhino.DocObjects.DimensionStyle.ArrowType.UserBlock Then
-                Dim __enabler As Boolean? = modelContent.ArrowSettings.Arrow1.ArrowType = DimensionStyle.ArrowType.UserBlock
+                Dim isUserBlock As Boolean? = modelContent.ArrowSettings.Arrow1.ArrowType = DimensionStyle.ArrowType.UserBlock
                 ' Taken together, this condition holds only when the model arrow type is UserBlock
                 ' and a block is set.
-                If (Not __enabler.HasValue OrElse __enabler) AndAlso modelContent.ArrowSettings.Arrow1.ArrowBlock IsNot Nothing AndAlso __enabler.HasValue Then
+                If (Not isUserBlock.HasValue OrElse isUserBlock) AndAlso modelContent.ArrowSettings.Arrow1.ArrowBlock IsNot Nothing AndAlso isUserBlock.HasValue Then
                   Dim instanceDefinition As Rhino.DocObjects.InstanceDefinition = ModelInstanceDefinition.PushReference(context, modelContent.ArrowSettings.Arrow1.ArrowBlock)
                   If instanceDefinition Is Nothing Then Return False
                   content.ArrowBlockId1 = instanceDefinition.Id
                 End If
               End If
               If modelContent.ArrowSettings.Arrow2 IsNot Nothing AndAlso content.ArrowType2 = Rhino.DocObjects.DimensionStyle.ArrowType.UserBlock Then
-                Dim __enabler As Boolean? = modelContent.ArrowSettings.Arrow2.ArrowType = DimensionStyle.ArrowType.UserBlock
-                If (Not __enabler.HasValue OrElse __enabler) AndAlso modelContent.ArrowSettings.Arrow2.ArrowBlock IsNot Nothing AndAlso __enabler.HasValue Then
+                Dim isUserBlock As Boolean? = modelContent.ArrowSettings.Arrow2.ArrowType = DimensionStyle.ArrowType.UserBlock
+                If (Not isUserBlock.HasValue OrElse isUserBlock) AndAlso modelContent.ArrowSettings.Arrow2.ArrowBlock IsNot Nothing AndAlso isUserBlock.HasValue Then
                   Dim instanceDefinition As Rhino.DocObjects.InstanceDefinition = ModelInstanceDefinition.PushReference(context, modelContent.ArrowSettings.Arrow2.ArrowBlock)
                   If instanceDefinition Is Nothing Then Return False
                   content.ArrowBlockId2 = instanceDefinition.Id
                 End If
               End If
               If modelContent.ArrowSettings.LeaderArrow IsNot Nothing AndAlso content.LeaderArrowType = Rhino.DocObjects.DimensionStyle.ArrowType.UserBlock Then
-                Dim __enabler As Boolean? = modelContent.ArrowSettings.LeaderArrow.ArrowType = DimensionStyle.ArrowType.UserBlock
-                If (Not __enabler.HasValue OrElse __enabler) AndAlso modelContent.ArrowSettings.LeaderArrow.ArrowBlock IsNot Nothing AndAlso __enabler.HasValue Then
+                Dim isUserBlock As Boolean? = modelContent.ArrowSettings.LeaderArrow.ArrowType = DimensionStyle.ArrowType.UserBlock
+                If (Not isUserBlock.HasValue OrElse isUserBlock) AndAlso modelContent.ArrowSettings.LeaderArrow.ArrowBlock IsNot Nothing AndAlso isUserBlock.HasValue Then
                   Dim instanceDefinition As Rhino.DocObjects.InstanceDefinition = ModelInstanceDefinition.PushReference(context, modelContent.ArrowSettings.LeaderArrow.ArrowBlock)
                   If instanceDefinition Is Nothing Then Return False
                   content.LeaderArrowBlockId = instanceDefinition.Id
