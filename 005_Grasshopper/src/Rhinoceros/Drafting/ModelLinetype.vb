@@ -882,8 +882,8 @@ Namespace Grasshopper.Rhinoceros.Drafting
           Return True
         End If
 
-        Dim value_same As Boolean
-        Dim value_new As Boolean
+        Dim value_modify As Boolean
+        Dim value_locate As Boolean
         Dim value_path As ModelContentName
         Dim value_guid As Guid?
         Dim value_content As Rhino.DocObjects.Linetype
@@ -896,9 +896,9 @@ Namespace Grasshopper.Rhinoceros.Drafting
 
         ' Existing content is overwritten only with Modify permission. Content created or
         ' recovered here is always written.
-        value_same = context.Permisions.HasFlag(PushContentPermissions.Modify)
+        value_modify = context.Permisions.HasFlag(PushContentPermissions.Modify)
         ' A runtime id is reused only when locating is allowed and the batch is default.
-        value_new = context.Permisions.HasFlag(PushContentPermissions.Locate) AndAlso
+        value_locate = context.Permisions.HasFlag(PushContentPermissions.Locate) AndAlso
                     context.Batch(ContentType).IsDefault
 
         ' Ensure content has a path.
@@ -916,7 +916,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
         End If
 
         ' Find a suitable Unique Identifier to use.
-        value_guid = If(value_new, modelContent.RuntimeId(context.Target), Nothing)
+        value_guid = If(value_locate, modelContent.RuntimeId(context.Target), Nothing)
         ' Without Locate, value_guid stays Nothing, so lookup goes by path and new content gets a
         ' fresh Guid.
         value_content = Nothing
@@ -954,7 +954,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
             If Not context.Target.Linetypes.Undelete(value_content.Index) Then Return context.Error($"Failed to recover linetype '{deletedName}'")
 
             ' Content is now live again.
-            value_same = True
+            value_modify = True
             ' This object only carries index, id and name for tracking and the later Modify; the
             ' full pattern is written below.
             value_content = New Rhino.DocObjects.Linetype With {.Index = value_content.Index, .Id = value_content.Id, .Name = deletedName}
@@ -979,13 +979,13 @@ Namespace Grasshopper.Rhinoceros.Drafting
         ' Create a new one, if required.
         If value_content Is Nothing AndAlso context.Permisions.HasFlag(PushContentPermissions.Add) Then
           value_content = New Rhino.DocObjects.Linetype With {.Id = If(value_guid.HasValue, value_guid.GetValueOrDefault(), System.Guid.NewGuid()), .Name = value_path}
-          ' The placeholder is a solid segment. value_same is set so the real pattern is written
+          ' The placeholder is a solid segment. value_modify is set so the real pattern is written
           ' by the modify step below.
           value_content.SetSegments({1.0})
 
           Dim index As Integer = context.Target.Linetypes.Add(value_content)
           If index < 0 Then Return False
-          value_same = True
+          value_modify = True
           ' Re-read from the table so later steps work on the document's copy.
           value_content = context.Target.Linetypes(index)
           TrackContent(value_content, context.TrackingId)
@@ -997,7 +997,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
         End If
 
         ' Only modify content if it has been newly created or the modification is explicitly allowed.
-        If value_same Then
+        If value_modify Then
           ' Reference-model linetypes are never modified. Secondary contexts reuse their id; the
           ' primary context fails.
           If value_content.IsReference Then
