@@ -287,7 +287,7 @@ Namespace Grasshopper.Rhinoceros.Display
             Protected Overrides Function SubPushContent(modelContent As ModelStandardViewport, context As PushContentContext, ByRef externalId As String) As Boolean
                 ' Attributes are written to an existing view only with Modify permission; a newly
                 ' added view is always written.
-                Dim addAllowed As Boolean = context.Permisions.HasFlag(PushContentPermissions.Modify)
+                Dim canModify As Boolean = context.Permisions.HasFlag(PushContentPermissions.Modify)
                 Dim path As ModelContentName = modelContent.Path
 
                 Dim targetBatchId As Guid?
@@ -339,7 +339,7 @@ Namespace Grasshopper.Rhinoceros.Display
                     If targetContent Is Nothing Then Return False
                     ' A view created here must receive the pushed attributes whatever the Modify
                     ' permission says.
-                    addAllowed = True
+                    canModify = True
                     context.Target.Views.ActiveView = activeView
                     ' Tracking lets a later push find this view by its runtime id instead of by
                     ' name.
@@ -348,7 +348,7 @@ Namespace Grasshopper.Rhinoceros.Display
 
                 ' Only the primary context writes attributes.
                 If context.Primary AndAlso targetContent IsNot Nothing Then
-                    If addAllowed Then
+                    If canModify Then
                         'modify attributes
                         With targetContent.MainViewport
                             ' Writing is skipped when the attributes already match; the cast
