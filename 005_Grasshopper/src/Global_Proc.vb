@@ -101,8 +101,8 @@ Public Module GH_VectorGetter
       Dim style As Rhino.Display.PointStyle = Grasshopper.CentralSettings.PreviewPointStyle
       Dim size As Integer = Grasshopper.CentralSettings.PreviewPointRadius
 
-      Dim circle_center As System.Drawing.Color = System.Drawing.Color.DarkBlue
-      e.Display.DrawPoint(Me.m_base, style, size, circle_center)
+      Dim base_color As System.Drawing.Color = System.Drawing.Color.DarkBlue
+      e.Display.DrawPoint(Me.m_base, style, size, base_color)
 
       ' Before the first mouse move, m_line is a zero-length default line and is not valid, so
       ' only the base point is drawn.
