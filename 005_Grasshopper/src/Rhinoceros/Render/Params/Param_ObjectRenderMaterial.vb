@@ -59,11 +59,11 @@ Namespace Grasshopper.Rhinoceros.Render.Params
       ' Only a parameter with no wires owns its data, so wired parameters register no material
       ' IDs.
       If SourceCount <> 0 Then Exit Sub
-      Dim source As Boolean = SourceCount = 0 AndAlso Not (Kind = GH_ParamKind.output)
+      Dim persistent As Boolean = SourceCount = 0 AndAlso Not (Kind = GH_ParamKind.output)
 
       ' Inputs report the materials the user set, while outputs report the materials they
       ' produced.
-      Dim sourceStructure As IGH_Structure = If(source, PersistentData, VolatileData)
+      Dim sourceStructure As IGH_Structure = If(persistent, PersistentData, VolatileData)
       If sourceStructure.DataCount <= 0 Then Exit Sub
 
       Dim document = OnPingDocument()?.RhinoDocument
@@ -75,7 +75,7 @@ Namespace Grasshopper.Rhinoceros.Render.Params
         If omat.Source <> ObjectMaterialSource.MaterialFromObject Then Continue For
         Dim mat = omat.Material
         If mat Is Nothing OrElse Not mat.IsReferencedData Then Continue For
-        If source Then
+        If persistent Then
           ' Persistent materials are keyed by the document they will be loaded from.
           [set].Add(New ModelContentId(document, mat.ReferenceID))
         Else
