@@ -1182,9 +1182,9 @@ Namespace Grasshopper.Rhinoceros.Model
       ' Locate not granted means the attributes may already describe an existing object. In that
       ' case they are overwritten only where they are empty or still inherit from the layer, so
       ' settings made in the document survive.
-      Dim parentHasNoLocate As Boolean = Not context.Permisions.HasFlag(PushContentPermissions.Locate)
+      Dim noLocate As Boolean = Not context.Permisions.HasFlag(PushContentPermissions.Locate)
       Dim name As ModelContentName = context.Path(Me)
-      If Not parentHasNoLocate OrElse String.IsNullOrEmpty(attributes.Name) Then
+      If Not noLocate OrElse String.IsNullOrEmpty(attributes.Name) Then
         If Not name.IsDefault Then attributes.Name = CStr(name)
       End If
 
@@ -1192,7 +1192,7 @@ Namespace Grasshopper.Rhinoceros.Model
       If Not UserText.IsDefault Then
         ' Without Locate, new user text is appended to the existing user strings. With Locate, the
         ' content's user text replaces them.
-        If parentHasNoLocate Then
+        If noLocate Then
           attributes.SetUserStrings(UserText.Concat(New ModelUserText(attributes.GetUserStrings())))
         Else
           attributes.SetUserStrings(UserText)
@@ -1202,7 +1202,7 @@ Namespace Grasshopper.Rhinoceros.Model
 
       ' The layer is pushed when Locate is granted or no layer is assigned yet. PushLayer returns
       ' Int32.MinValue on failure, which the next line turns into False.
-      If Not parentHasNoLocate OrElse attributes.LayerIndex < 0 Then
+      If Not noLocate OrElse attributes.LayerIndex < 0 Then
         attributes.LayerIndex = PushLayer(context)
       End If
       If attributes.LayerIndex = Int32.MinValue Then Return False
@@ -1211,7 +1211,7 @@ Namespace Grasshopper.Rhinoceros.Model
       If frame.HasValue Then attributes.SetObjectFrame(frame.Value)
 
       If Display IsNot Nothing Then
-        If Not parentHasNoLocate OrElse Not attributes.HasDisplayModeOverride(Guid.Empty) Then
+        If Not noLocate OrElse Not attributes.HasDisplayModeOverride(Guid.Empty) Then
           Dim mode = Me.Display.Mode
           If mode IsNot Nothing Then
             ' The Unset display mode removes any override. Any other mode must be pushed
@@ -1226,7 +1226,7 @@ Namespace Grasshopper.Rhinoceros.Model
           End If
         End If
 
-        If Not parentHasNoLocate OrElse attributes.ColorSource = ObjectColorSource.ColorFromLayer Then
+        If Not noLocate OrElse attributes.ColorSource = ObjectColorSource.ColorFromLayer Then
           If Me.Display.Color.HasValue Then
             Dim c = Me.Display.Color.Value
             attributes.ColorSource = c.Source
@@ -1286,7 +1286,7 @@ Namespace Grasshopper.Rhinoceros.Model
         Dim mp = Me.Render.MeshingParameters
         If mp IsNot Nothing Then mp.ApplyTo(attributes)
 
-        If Not parentHasNoLocate OrElse attributes.MaterialSource = ObjectMaterialSource.MaterialFromLayer Then
+        If Not noLocate OrElse attributes.MaterialSource = ObjectMaterialSource.MaterialFromLayer Then
           If Me.Render.Material.HasValue Then
             Dim mat = Me.Render.Material.Value
             attributes.MaterialSource = mat.Source
@@ -1345,7 +1345,7 @@ Namespace Grasshopper.Rhinoceros.Model
       End If
 
       If Visibility IsNot Nothing Then
-        If Not parentHasNoLocate OrElse attributes.Mode = ObjectMode.Normal Then
+        If Not noLocate OrElse attributes.Mode = ObjectMode.Normal Then
           If Visibility.Locked.HasValue OrElse
              Visibility.Hidden.HasValue Then
 
@@ -2079,7 +2079,7 @@ Namespace Grasshopper.Rhinoceros.Model
                 Return context.Error("Moving an object from an instance definition to the model is not allowed")
               End If
 
-              Dim replacedReference As Boolean? = Nothing
+              Dim sameAttributes As Boolean? = Nothing
 
               Dim originalGeometry As GeometryBase = Nothing
               ' A tracked object whose content lost its geometry is turned into a phantom
@@ -2108,7 +2108,7 @@ Namespace Grasshopper.Rhinoceros.Model
 
                     ' False forces the attribute update below, because a geometry replacement has
                     ' happened.
-                    replacedReference = False
+                    sameAttributes = False
 
                     ' Replace geometry.
                     originalGeometry = rhinoObject.Geometry
@@ -2139,13 +2139,13 @@ Namespace Grasshopper.Rhinoceros.Model
               End If
 
               ' Modify attributes.
-              If Not replacedReference.HasValue Then
+              If Not sameAttributes.HasValue Then
                 ' Attributes are written only when they differ, to avoid an unneeded document
                 ' modification.
-                replacedReference = ObjectAttributesEquals(context.Target, rhinoObject.Attributes, context.Attributes)
+                sameAttributes = ObjectAttributesEquals(context.Target, rhinoObject.Attributes, context.Attributes)
               End If
 
-              If Not replacedReference.Value AndAlso
+              If Not sameAttributes.Value AndAlso
                 Not context.Target.Objects.ModifyAttributes(locateId, context.Attributes, True) Then
 
                 ' If the attribute update fails after a geometry replace, the original geometry is
