@@ -199,22 +199,22 @@ Public NotInheritable Class ModelPageViewport : Inherits ModelViewport
 
     Public Overrides Function ToDetails() As String
 
-      Dim rhino_doc_indented As New List(Of String)
+      Dim strings As New List(Of String)
 
       If PageNumber.HasValue Then
-        rhino_doc_indented.Add(FormattableString.Invariant($"Page Number = {PageNumber}"))
+        strings.Add(FormattableString.Invariant($"Page Number = {PageNumber}"))
       End If
 
       If PageSettings IsNot Nothing Then
-        rhino_doc_indented.Add(String.Join(Environment.NewLine, PageSettings.ToDetails))
+        strings.Add(String.Join(Environment.NewLine, PageSettings.ToDetails))
       End If
 
       ' Blank entries are dropped and each remaining entry gets a two-space indent. With no page
       ' number and no settings the result is empty.
-      Dim non_null_rhino_doc_indented = rhino_doc_indented.
+      Dim details = strings.
         Where(Function(x) Not String.IsNullOrWhiteSpace(x)).
         Select(Function(x) "  " & x)
-      Return String.Join(Environment.NewLine, non_null_rhino_doc_indented)
+      Return String.Join(Environment.NewLine, details)
 
     End Function
 
