@@ -145,12 +145,12 @@ Namespace Grasshopper.Rhinoceros.Display.Params
       ' Preselect only when exactly one value is stored. Source 0 selects By Layer, 3 By Parent, 1
       ' By Object and 4 Custom. Any other source leaves nothing selected.
       If Me.PersistentData.Count() = 1 Then
-        Dim move_with As ItemDisplayColor = displayColor
-        Dim move_sourceAsInt = move_with?.Source
-        If move_sourceAsInt.HasValue AndAlso move_sourceAsInt = 0 Then cbox.SelectedIndex = 0
-        If move_sourceAsInt.HasValue AndAlso move_sourceAsInt = 3 Then cbox.SelectedIndex = 1
-        If move_sourceAsInt.HasValue AndAlso move_sourceAsInt = 1 Then cbox.SelectedIndex = 2
-        If move_sourceAsInt.HasValue AndAlso move_sourceAsInt = 4 Then cbox.SelectedIndex = 3
+        Dim storedColor As ItemDisplayColor = displayColor
+        Dim storedSource = storedColor?.Source
+        If storedSource.HasValue AndAlso storedSource = 0 Then cbox.SelectedIndex = 0
+        If storedSource.HasValue AndAlso storedSource = 3 Then cbox.SelectedIndex = 1
+        If storedSource.HasValue AndAlso storedSource = 1 Then cbox.SelectedIndex = 2
+        If storedSource.HasValue AndAlso storedSource = 4 Then cbox.SelectedIndex = 3
       Else
         cbox.SelectedIndex = -1
       End If
