@@ -615,14 +615,14 @@ Namespace Grasshopper.Plugin
 
             For j As Integer = 0 To limit
               'get rhino object and replace
-              Dim old As IGH_Goo = dataList(j)
+              Dim new_data As IGH_Goo = dataList(j)
               Dim repl As IGH_Goo = dataListReplace(j)
-              Dim r_new As GeometryBase = GH_Convert.ToGeometryBase(old)
+              Dim r_new As GeometryBase = GH_Convert.ToGeometryBase(new_data)
               Dim r_old As GeometryBase = GH_Convert.ToGeometryBase(repl)
               Dim old_guid As Guid
               GH_Convert.ToGUID(repl, old_guid, GH_Conversion.Both)
 
-              Dim bake = TryCast(old, IGH_BakeAwareData)
+              Dim bake = TryCast(new_data, IGH_BakeAwareData)
               If bake IsNot Nothing Then
                 Dim atr As ObjectAttributes = Nothing
                 Dim gu As Guid
