@@ -487,9 +487,9 @@ Namespace Grasshopper.Rhinoceros
         Friend Shared Function From(component As ModelComponent) As ModelContentName
             Try
                 ' Compute component names that are relative to the owning instance definition.
-                Dim verCreatedIn As UInt32 = component.InstanceDefinitionModelSerialNumber
+                Dim idefSerialNumber As UInt32 = component.InstanceDefinitionModelSerialNumber
                 Dim prefix As String = Nothing
-                If verCreatedIn <> 0 Then
+                If idefSerialNumber <> 0 Then
                     Dim document As RhinoDoc = component.Document
                     If document Is Nothing Then
                         ' Without a document the prefix cannot be found, so the default name is
@@ -498,7 +498,7 @@ Namespace Grasshopper.Rhinoceros
                     End If
                     For Each layer As DocObjects.Layer In document.Layers
                         If layer.ParentLayerId <> Guid.Empty Then Continue For
-                        If layer.InstanceDefinitionModelSerialNumber <> verCreatedIn Then Continue For
+                        If layer.InstanceDefinitionModelSerialNumber <> idefSerialNumber Then Continue For
                         prefix = layer.FullPath
                         Exit For
                     Next
