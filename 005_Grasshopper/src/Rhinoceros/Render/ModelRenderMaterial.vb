@@ -561,7 +561,7 @@ Namespace Grasshopper.Rhinoceros.Render
         End If
 
         Dim canModify As Boolean = context.Permisions.HasFlag(PushContentPermissions.Modify)
-        Dim batch As ModelContentName = context.Path(modelContent)
+        Dim path As ModelContentName = context.Path(modelContent)
         Dim runtimeId As Guid? = modelContent.RuntimeId(context.Target)
 
         ' Try find the material on the target.
@@ -576,9 +576,9 @@ Namespace Grasshopper.Rhinoceros.Render
             If runtimeId.Value = Guid.Empty Then Return False
             renderMaterial = context.Target.RenderMaterials.Find(runtimeId.Value)
           Else
-            ' Otherwise lookup is by batch name, so an empty name cannot be found.
-            If batch.IsDefaultOrEmpty Then Return False
-            renderMaterial = context.Target.RenderMaterials.FirstOrDefault(Function(x) x.Name = batch)
+            ' Otherwise lookup is by path name, so an empty name cannot be found.
+            If path.IsDefaultOrEmpty Then Return False
+            renderMaterial = context.Target.RenderMaterials.FirstOrDefault(Function(x) x.Name = path)
           End If
 
         Else
@@ -586,15 +586,15 @@ Namespace Grasshopper.Rhinoceros.Render
           ' Without Find permission, a new unique name is always generated, even if the base name
           ' is free. For example, with "Material (1)" and "Material (2)" taken, the result is
           ' "Material (3)".
-          batch = If(batch.IsDefaultOrEmpty, CType("Material", ModelContentName), batch)
+          path = If(path.IsDefaultOrEmpty, CType("Material", ModelContentName), path)
           Dim index As Integer = 0
           Dim names As New HashSet(Of String)((From x In context.Target.RenderMaterials Select If(x.Name, String.Empty)), ModelContentName.Comparer)
           Dim candidate As String
           Do
             index += 1
-            candidate = $"{batch} ({index})"
+            candidate = $"{path} ({index})"
           Loop While names.Contains(candidate)
-          batch = candidate
+          path = candidate
         End If
 
         ' Try add the material to the target.
@@ -606,7 +606,7 @@ Namespace Grasshopper.Rhinoceros.Render
           renderMaterial = modelContent.ToRenderMaterial(renderMaterial)
           ' The runtime id is kept so a later push can find this entry by id.
           If runtimeId.HasValue Then renderMaterial.Id = runtimeId.Value
-          renderMaterial.Name = CStr(batch)
+          renderMaterial.Name = CStr(path)
 
           ' Track content removal.
           TrackContent(renderMaterial, context.TrackingId)
@@ -649,8 +649,8 @@ Namespace Grasshopper.Rhinoceros.Render
               Else
                 renderMaterial = modelContent.ToRenderMaterial(renderMaterial)
               End If
-              ' The batch name is reapplied because both branches above set the name from Path.
-              renderMaterial.Name = CStr(batch)
+              ' The path name is reapplied because both branches above set the name from Path.
+              renderMaterial.Name = CStr(path)
               renderMaterial.EndChange()
 
             End If
