@@ -380,7 +380,7 @@ Public NotInheritable Class ModelRenderEnvironment : Inherits ModelRenderContent
         ' result is "Environment (2)".
         globalName = If(globalName.IsDefaultOrEmpty, CType("Environment", ModelContentName), globalName)
 
-        Dim prefix As Integer = 0
+        Dim counter As Integer = 0
         Dim name As String
 
         ' Unnamed environments count as empty strings, and names compare with
@@ -390,8 +390,8 @@ Public NotInheritable Class ModelRenderEnvironment : Inherits ModelRenderContent
                                                                                Return If(x.Name, String.Empty)
                                                                              End Function), ModelContentName.Comparer)
           Do
-            prefix = prefix + 1
-            name = $"{globalName} ({prefix})"
+            counter = counter + 1
+            name = $"{globalName} ({counter})"
           Loop While .Contains(name)
         End With
 
