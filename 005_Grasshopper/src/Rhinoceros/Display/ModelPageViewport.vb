@@ -459,16 +459,16 @@ Public NotInheritable Class ModelPageViewport : Inherits ModelViewport
             viewport.Name = CStr(page_path)
 
             If modelContent.View IsNot Nothing Then
-              Using xform As ViewportInfo = modelContent.View.ToViewportInfo
+              Using vpi As ViewportInfo = modelContent.View.ToViewportInfo
                 ' The stored view is fitted to this viewport's screen bounds and aspect before it
                 ' is applied.
-                xform.SetScreenPort(viewport.Bounds)
-                xform.FrustumAspect = viewport.ScreenPortAspect
+                vpi.SetScreenPort(viewport.Bounds)
+                vpi.FrustumAspect = viewport.ScreenPortAspect
                 ' Locked projection is lifted only for this call and restored afterwards, so the
                 ' page keeps its lock state.
                 Dim locked_projection As Boolean = viewport.LockedProjection
                 viewport.LockedProjection = False
-                viewport.SetViewProjection(xform, True)
+                viewport.SetViewProjection(vpi, True)
                 viewport.LockedProjection = locked_projection
               End Using
             End If
