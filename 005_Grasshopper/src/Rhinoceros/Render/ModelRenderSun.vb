@@ -251,7 +251,7 @@ Namespace Grasshopper.Rhinoceros.Render
         ' Only the left and right edges are used; the other outputs all go into one discarded
         ' variable.
         viewport.GetScreenPort(screenPortLeft, screenPortRight, screenPortOther, screenPortOther, screenPortOther, screenPortOther)
-        Dim projection = viewport.IsPerspectiveProjection
+        Dim perspective = viewport.IsPerspectiveProjection
         Dim projScale = pipeline.DpiScale
         Dim clip = pipeline.GetOpenGLWorldToClip(False)
         ' The clip matrix is read as column-major, so element (row r, column c) is clip(c*4 + r).
@@ -303,7 +303,7 @@ Namespace Grasshopper.Rhinoceros.Render
           ' The sprite is 10% of the port width, scaled by DPI. For example, a 1000 px port at
           ' scale 1 gives 100. In perspective views a 100 mm lens doubles this to 200.
           Dim screenSize = projScale * (screenPortRight - screenPortLeft) * 0.1
-          If projection Then screenSize *= viewport.Camera35mmLensLength / 50.0
+          If perspective Then screenSize *= viewport.Camera35mmLensLength / 50.0
 
           pipeline.DrawSprite(FuzzySprite, worldPt, CSng(screenSize), Color.FromArgb(240, lightColor), False)
 
