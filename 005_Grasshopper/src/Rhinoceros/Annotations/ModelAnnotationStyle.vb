@@ -813,14 +813,14 @@ AfterFind:
           ' and rebuilt from a fresh DimensionStyle. Any other style is compared with alike
           ' equivalence, and only the set values are written onto it, so its other fields are
           ' kept.
-          Dim newTracking = Me.IsContentTracked(content, context.TrackingId)
+          Dim tracked = Me.IsContentTracked(content, context.TrackingId)
           ' The table is modified only when the settings differ, so an unchanged style is not
           ' rewritten.
-          If Not If(newTracking, Equivalence.EquivalenceComparisons.DefaultEquivalence, Equivalence.EquivalenceComparisons.AlikeEquivalence).Equivalents(modelContent.Attribs, CType(content, ModelAnnotationStyle).Attribs) Then
+          If Not If(tracked, Equivalence.EquivalenceComparisons.DefaultEquivalence, Equivalence.EquivalenceComparisons.AlikeEquivalence).Equivalents(modelContent.Attribs, CType(content, ModelAnnotationStyle).Attribs) Then
             ' The index is captured first because the style built from scratch in the next step is
             ' not the table's instance.
             Dim index As Integer = content.Index
-            content = modelContent.ToDimensionStyle(If(newTracking, Nothing, content))
+            content = modelContent.ToDimensionStyle(If(tracked, Nothing, content))
             ' The resolved path replaces the name set from the content's own path, so a numbered
             ' name such as "Style (2)" survives the rebuild.
             content.Name = CStr(path)
