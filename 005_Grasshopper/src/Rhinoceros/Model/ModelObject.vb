@@ -1865,7 +1865,7 @@ Namespace Grasshopper.Rhinoceros.Model
 
       Friend Shared Function [From](document As RhinoDoc, objectAttributes As ObjectAttributes, geometricGoo As IGH_GeometricGoo) As Attributes
         ' The underscore fields are assigned directly, bypassing the Geometry setter, so
-        ' geometryricGoo is stored exactly as given, without plane, box or reference
+        ' geometricGoo is stored exactly as given, without plane, box or reference
         ' normalisation. A null name becomes an empty path and a null URL becomes an empty string.
         Dim attributes As New Attributes() With {
           ._Path = CType(If(objectAttributes.Name, String.Empty), ModelContentName),
