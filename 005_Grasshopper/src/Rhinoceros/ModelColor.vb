@@ -165,14 +165,14 @@ Namespace Grasshopper.Rhinoceros
       Dim lightnessMin As Double = Math.Min(Math.Min(rgb.R, rgb.G), rgb.B) ' Min color value
 
       ' This is max minus min. It is 0 for an exact grey.
-      Dim lightnessSum = lightnessMax - lightnessMin
+      Dim lightnessRange = lightnessMax - lightnessMin
       Dim hue As Double = 0
 
       ' These tests are not exclusive: when channels tie for the maximum, the later test wins
       ' (blue over green over red).
-      If lightnessMax = rgb.R Then : hue = (rgb.G - rgb.B) / lightnessSum : End If
-      If lightnessMax = rgb.G Then : hue = (rgb.B - rgb.R) / lightnessSum + 2 : End If
-      If lightnessMax = rgb.B Then : hue = (rgb.R - rgb.G) / lightnessSum + 4 : End If
+      If lightnessMax = rgb.R Then : hue = (rgb.G - rgb.B) / lightnessRange : End If
+      If lightnessMax = rgb.G Then : hue = (rgb.B - rgb.R) / lightnessRange + 2 : End If
+      If lightnessMax = rgb.B Then : hue = (rgb.R - rgb.G) / lightnessRange + 4 : End If
 
       hue *= 60
       If hue >= 360 Then : hue -= 360 : End If
