@@ -135,14 +135,14 @@ Namespace Grasshopper.Rhinoceros.Render
 
       ' Factor between meters and the active document's model units. Millimeters are used when no
       ' document is open.
-      Dim rhinoModeScale = LengthUnit.Scale(LengthUnit.Meters, If(Instances.ActiveRhinoDoc?.ModelUnits, LengthUnit.Millimeters))
+      Dim rhinoModelScale = LengthUnit.Scale(LengthUnit.Meters, If(Instances.ActiveRhinoDoc?.ModelUnits, LengthUnit.Millimeters))
 
       ' Only these two slots have Amount scaled by document units. Every other slot keeps the
       ' amount it was read with.
       If slotName = "pbr-displacement" OrElse
          slotName = "pbr-subsurface-scattering-radius" Then
 
-        _Attributes.Amount *= rhinoModeScale
+        _Attributes.Amount *= rhinoModelScale
 
       End If
 
@@ -154,7 +154,7 @@ Namespace Grasshopper.Rhinoceros.Render
         _Attributes.Number = field.GetValue(Of Double)()
         ' Of the two unit-scaled slots, only the subsurface radius also scales its number.
         If slotName = "pbr-subsurface-scattering-radius" Then
-          _Attributes.Number *= rhinoModeScale
+          _Attributes.Number *= rhinoModelScale
         End If
       ElseIf TypeOf field Is Rhino.Render.Fields.Color4fField Then
         _Attributes.Color = field.GetValue(Of Color4f)()
