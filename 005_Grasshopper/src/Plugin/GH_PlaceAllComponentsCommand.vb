@@ -61,11 +61,11 @@ Namespace Grasshopper.Plugin
       Dim nTotal As Integer = GH_InstanceServer.ComponentServer.ObjectProxies.Count
       ' Grid width is the rounded square root of the total count; for example, 200 entries give 14
       ' per row. With zero entries the loop never runs.
-      Dim spacing As Integer = Convert.ToInt32(Math.Sqrt(nTotal))
+      Dim columns As Integer = Convert.ToInt32(Math.Sqrt(nTotal))
 
       Dim i As Integer
-      Dim row As Integer = 0
       Dim col As Integer = 0
+      Dim row As Integer = 0
 
 
       ' Get a list data and align all components accordingly
@@ -77,16 +77,16 @@ Namespace Grasshopper.Plugin
         If GH_InstanceServer.ComponentServer.ObjectProxies(i).Desc.Name = "Graph Mapper" Then Continue For
         If GH_InstanceServer.ComponentServer.ObjectProxies(i).Desc.Name = "Panel" Then Continue For
 
-        ' "row" steps along X and "col" along Y, 150 units apart. With 14 per row, the 15th placed
+        ' "col" steps along X and "row" along Y, 150 units apart. With 14 per row, the 15th placed
         ' object lands at (0, 150).
-        Dim pt As Point = New Point(row * 150, col * 150)
+        Dim pt As Point = New Point(col * 150, row * 150)
         canvas.InstantiateNewObject(GH_InstanceServer.ComponentServer.ObjectProxies(i).Guid, pt, False)
 
 
-        row = row + 1
-        If row >= spacing Then
-          row = 0
-          col = col + 1
+        col = col + 1
+        If col >= columns Then
+          col = 0
+          row = row + 1
         End If
       Next
 
