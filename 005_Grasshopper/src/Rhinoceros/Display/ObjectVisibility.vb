@@ -147,9 +147,9 @@ Namespace Grasshopper.Rhinoceros.Display
         Dim value = DirectCast(source, Attributes?)
         Return CType(If(value, New Attributes()), ObjectVisibility)
       ElseIf GetType(GH_Boolean).IsAssignableFrom(source.GetType()) Then
-        Dim hide = DirectCast(source, GH_Boolean)
+        Dim visible = DirectCast(source, GH_Boolean)
         ' A boolean sets only Hidden, where True means visible. Locked and Viewport stay unset.
-        Return New Attributes() With {.Hidden = Not hide.Value}
+        Return New Attributes() With {.Hidden = Not visible.Value}
       ElseIf GetType(ModelPageViewport).IsAssignableFrom(source.GetType()) Then
         Dim view = DirectCast(source, ModelPageViewport)
         ' A page viewport sets only Viewport. Hidden and Locked stay unset.
@@ -173,8 +173,8 @@ Namespace Grasshopper.Rhinoceros.Display
       ' On this path Hidden and Locked are always set to True or False, never left unset.
       Dim isHidden = (attributes.Mode = ObjectMode.Hidden)
       Dim isLocked = (attributes.Mode = ObjectMode.Locked)
-      Dim viewpr = CType(document.Views.Find(attributes.ViewportId)?.MainViewport, ModelViewport)
-      Return New Attributes() With {.Hidden = isHidden, .Locked = isLocked, .Viewport = viewpr}
+      Dim vport = CType(document.Views.Find(attributes.ViewportId)?.MainViewport, ModelViewport)
+      Return New Attributes() With {.Hidden = isHidden, .Locked = isLocked, .Viewport = vport}
     End Function
 
 #End Region
