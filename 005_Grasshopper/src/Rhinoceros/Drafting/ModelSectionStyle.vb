@@ -885,17 +885,17 @@ Namespace Grasshopper.Rhinoceros.Drafting
 
       Friend Overrides Function AsFrozen() As ModelContent.Attributes
         Dim frozen = CType(MyBase.AsFrozen, Attributes)
-        Dim mustClone As Boolean = Not EquivalenceComparisons.BitwiseEquivalence.Equivalents(frozen, Me)
+        Dim cloned As Boolean = Not EquivalenceComparisons.BitwiseEquivalence.Equivalents(frozen, Me)
 
         ' Nested hatch pattern and linetype are frozen as well. Frozen is only changed when
         ' freezing them yields something not bitwise equivalent.
         Dim frozenHatchPattern As ModelHatchPattern = CType(HatchPattern?.AsFrozen(True), ModelHatchPattern)
         If Not EquivalenceComparisons.BitwiseEquivalence.Equivalents(HatchPattern, frozenHatchPattern) Then
-          CloneOnWrite(mustClone, frozen).HatchPattern = frozenHatchPattern
+          CloneOnWrite(cloned, frozen).HatchPattern = frozenHatchPattern
         End If
         Dim linetype As ModelLinetype = CType(BoundaryLinetype?.AsFrozen(True), ModelLinetype)
         If Not EquivalenceComparisons.BitwiseEquivalence.Equivalents(BoundaryLinetype, linetype) Then
-          CloneOnWrite(mustClone, frozen).BoundaryLinetype = linetype
+          CloneOnWrite(cloned, frozen).BoundaryLinetype = linetype
         End If
 
         Return frozen
