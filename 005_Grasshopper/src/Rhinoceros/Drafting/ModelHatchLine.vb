@@ -205,14 +205,14 @@ Namespace Grasshopper.Rhinoceros.Drafting
       End Function
 
       Public Function ToHatchLine() As HatchLine
-        Dim modelHatchLine As New HatchLine()
-        With modelHatchLine
+        Dim hatchLine As New HatchLine()
+        With hatchLine
           .Angle = Angle
           .BasePoint = Base
           .Offset = Offset
         End With
-        modelHatchLine.SetDashes(If(Segments, Enumerable.Empty(Of Double)()))
-        Return modelHatchLine
+        hatchLine.SetDashes(If(Segments, Enumerable.Empty(Of Double)()))
+        Return hatchLine
       End Function
 
       ''' <summary>
