@@ -265,7 +265,7 @@ Namespace Grasshopper.Rhinoceros.Params
 
     #Region "IO"
     Public Overrides Function Write(writer As GH_IO.Serialization.GH_IWriter) As Boolean
-      If Kind = 0 OrElse Kind = GH_ParamKind.output Then
+      If Kind = GH_ParamKind.unknown OrElse Kind = GH_ParamKind.output Then
         ' Only a set value is written, so an unset state survives a save and reload.
         If ExpireOnChange.HasValue Then writer.SetBoolean("ExpireOnChange", ExpireOnChange.Value)
       End If
@@ -275,7 +275,7 @@ Namespace Grasshopper.Rhinoceros.Params
 
     Public Overrides Function Read(reader As GH_IO.Serialization.GH_IReader) As Boolean
       ' Related to TFS Bug 3096
-      If Kind = 0 OrElse Kind = GH_ParamKind.output Then
+      If Kind = GH_ParamKind.unknown OrElse Kind = GH_ParamKind.output Then
         Dim val = False
         If reader.TryGetBoolean("ExpireOnChange", val) Then
           ExpireOnChange = val
