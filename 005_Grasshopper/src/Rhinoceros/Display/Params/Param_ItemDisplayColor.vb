@@ -147,9 +147,9 @@ Namespace Grasshopper.Rhinoceros.Display.Params
       If Me.PersistentData.Count() = 1 Then
         Dim storedColor As ItemDisplayColor = displayColor
         Dim storedSource = storedColor?.Source
-        If storedSource.HasValue AndAlso storedSource = 0 Then cbox.SelectedIndex = 0
-        If storedSource.HasValue AndAlso storedSource = 3 Then cbox.SelectedIndex = 1
-        If storedSource.HasValue AndAlso storedSource = 1 Then cbox.SelectedIndex = 2
+        If storedSource.HasValue AndAlso storedSource = ItemColorSource.ColorFromLayer Then cbox.SelectedIndex = 0
+        If storedSource.HasValue AndAlso storedSource = ItemColorSource.ColorFromParent Then cbox.SelectedIndex = 1
+        If storedSource.HasValue AndAlso storedSource = ItemColorSource.ColorFromObject Then cbox.SelectedIndex = 2
         If storedSource.HasValue AndAlso storedSource = 4 Then cbox.SelectedIndex = 3
       Else
         cbox.SelectedIndex = -1
