@@ -101,13 +101,13 @@ Public NotInheritable Class Tracing
       Return
     End If
 
-    Static mn As New Random()
+    Static rng As New Random()
 
     ' Each draw is below 1000 out of 1000000, about 0.1%. The second draw happens only when the
     ' first misses.
-    If mn.Next(1000000) < 1000 Then
+    If rng.Next(1000000) < 1000 Then
       message = "One of the cross beams has gone out askew on the treadle." + Environment.NewLine + message
-    ElseIf mn.Next(1000000) < 1000 Then
+    ElseIf rng.Next(1000000) < 1000 Then
       message = "Zulus! Thousands of them!" + Environment.NewLine + message
     End If
 
