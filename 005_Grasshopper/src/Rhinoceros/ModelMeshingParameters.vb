@@ -193,18 +193,18 @@ Namespace Grasshopper.Rhinoceros
           End If
           Parameters.TextureRange = CType(texture_range, MeshingParameterTextureRange)
 
-          Dim subdisabledisplayisabsolute As Boolean
-          If Not reader.TryGetBoolean("SubD_DisplayDensityIsAbsolute", subdisabledisplayisabsolute) Then
-            subdisabledisplayisabsolute = False
+          Dim density_is_absolute As Boolean
+          If Not reader.TryGetBoolean("SubD_DisplayDensityIsAbsolute", density_is_absolute) Then
+            density_is_absolute = False
           End If
-          Dim subdisabledisplaydensity As Integer
+          Dim display_density As Integer
           ' SubD display settings are only replaced when a density was stored. The absolute flag
           ' picks which factory interprets it.
-          If reader.TryGetInt32("SubD_DisplayDensity", subdisabledisplaydensity) Then
+          If reader.TryGetInt32("SubD_DisplayDensity", display_density) Then
             ' This undoes the byte reinterpretation done by Write: a stored -1 becomes 4294967295
             ' again.
-            Dim dens As UInteger = BitConverter.ToUInt32(BitConverter.GetBytes(subdisabledisplaydensity), startIndex:=0)
-            If subdisabledisplayisabsolute Then
+            Dim dens As UInteger = BitConverter.ToUInt32(BitConverter.GetBytes(display_density), startIndex:=0)
+            If density_is_absolute Then
               Parameters.SetSubDDisplayParameters(SubDDisplayParameters.CreateFromAbsoluteDisplayDensity(dens))
             Else
               Parameters.SetSubDDisplayParameters(SubDDisplayParameters.CreateFromDisplayDensity(dens))
