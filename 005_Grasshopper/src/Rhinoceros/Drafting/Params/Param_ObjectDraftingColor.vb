@@ -150,11 +150,11 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
 
         ' The preselection comes from the first value and applies only when exactly one value is
         ' stored. Otherwise no entry is selected.
-        Dim type = PersistentData.AllData(True).OfType(Of ObjectDraftingColor).FirstOrDefault
+        Dim storedColor = PersistentData.AllData(True).OfType(Of ObjectDraftingColor).FirstOrDefault
         If PersistentData.Count = 1 Then
-          ' A value of another type leaves type Nothing. No case matches and the index stays at
+          ' A value of another type leaves storedColor Nothing. No case matches and the index stays at
           ' -1.
-          Select Case type?.Source
+          Select Case storedColor?.Source
             Case ObjectPlotColorSource.PlotColorFromLayer
               comboBox.SelectedIndex = 0
             Case ObjectPlotColorSource.PlotColorFromParent
@@ -205,7 +205,7 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
         End With
 
         If comboBox.SelectedIndex = 3 Then
-          If type IsNot Nothing Then colorPicker.Colour = CType(type.Color.Value, Drawing.Color)
+          If storedColor IsNot Nothing Then colorPicker.Colour = CType(storedColor.Color.Value, Drawing.Color)
           colorPicker.Height = colorPicker.DesiredHeight
           colorPicker.Show()
         Else
