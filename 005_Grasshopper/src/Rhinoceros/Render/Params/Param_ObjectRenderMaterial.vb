@@ -136,10 +136,10 @@ Namespace Grasshopper.Rhinoceros.Render.Params
       If PersistentDataCount = 0 Then Exit Sub
 
       For Each omat As ObjectRenderMaterial In PersistentData.AllData(True)
-        Dim rhmat = omat.Material
-        If rhmat Is Nothing Then Continue For
+        Dim mat = omat.Material
+        If mat Is Nothing Then Continue For
 
-        rhmat.UnloadReferencedData()
+        mat.UnloadReferencedData()
       Next
     End Sub
 
