@@ -46,15 +46,15 @@ Namespace Grasshopper.Rhinoceros.Annotations.Params
     ''' string, so it cancels.
     ''' </summary>
     Protected Overrides Function Prompt_Singular(ByRef value As ClippingArrow) As GH_GetterResult
-      Dim _value = New GetString()
-      _value.SetCommandPrompt($"{TypeName} Name")
-      _value.AcceptNothing(True)
-      Dim result = _value.Get()
+      Dim gs = New GetString()
+      gs.SetCommandPrompt($"{TypeName} Name")
+      gs.AcceptNothing(True)
+      Dim result = gs.Get()
       If result = Rhino.Input.GetResult.[String] Then
         ' For example, "3" becomes ClippingArrowType 3, then a ClippingArrow. Values outside 0 to
         ' 9 cancel.
         Dim num As Integer
-        If Not Integer.TryParse(_value.StringResult(), num) Then Return GH_GetterResult.cancel
+        If Not Integer.TryParse(gs.StringResult(), num) Then Return GH_GetterResult.cancel
         If num < 0 Or num > 9 Then
           Return GH_GetterResult.cancel
         End If
