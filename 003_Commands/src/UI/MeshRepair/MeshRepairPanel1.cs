@@ -62,9 +62,9 @@ namespace Commands.UI.MeshRepair
       inconsistentNormals.TextBinding.BindDataContext((MeshRepairWizardViewModel m) => m.InconsistentNormalsText, DualBindingMode.OneWay);
       inconsistentNormals.BindDataContext(c => c.Checked, (MeshRepairWizardViewModel m) => m.InconsistentNormalsChecked);
 
-      var disjointPints = new CheckBox { };
-      disjointPints.TextBinding.BindDataContext((MeshRepairWizardViewModel m) => m.DisjointPiecesText, DualBindingMode.OneWay);
-      disjointPints.BindDataContext(c => c.Checked, (MeshRepairWizardViewModel m) => m.DisjointChecked);
+      var disjointPieces = new CheckBox { };
+      disjointPieces.TextBinding.BindDataContext((MeshRepairWizardViewModel m) => m.DisjointPiecesText, DualBindingMode.OneWay);
+      disjointPieces.BindDataContext(c => c.Checked, (MeshRepairWizardViewModel m) => m.DisjointChecked);
 
       var repairBtn = new Button { Text = Localization.LocalizeString("Repair", 1219) };
       repairBtn.BindDataContext(c => c.Enabled, (MeshRepairWizardViewModel m) => m.RepairMeshBtnEnabled);
@@ -93,7 +93,7 @@ namespace Commands.UI.MeshRepair
               new StackLayoutItem(duplicateFaces),
               new StackLayoutItem(nonManifoldEdges),
               new StackLayoutItem(inconsistentNormals),
-              new StackLayoutItem(disjointPints),
+              new StackLayoutItem(disjointPieces),
               new StackLayoutItem(new TableLayout
               {
                 Rows =
@@ -118,7 +118,7 @@ namespace Commands.UI.MeshRepair
         m_text_area.BackgroundColor = ThemeSettings.Content.List.Enabled.Background;
         m_text_area.TextColor = AppearanceSettings.GetPaintColor(PaintColor.TextEnabled).ToEto();
         degenerateFaces.TextColor = GetLabelColor(degenerateFaces);
-        disjointPints.TextColor = GetLabelColor(disjointPints);
+        disjointPieces.TextColor = GetLabelColor(disjointPieces);
         duplicateFaces.TextColor = GetLabelColor(duplicateFaces);
         inconsistentNormals.TextColor = GetLabelColor(inconsistentNormals);
         nonManifoldEdges.TextColor = GetLabelColor(nonManifoldEdges);
@@ -142,7 +142,7 @@ namespace Commands.UI.MeshRepair
               new StackLayoutItem(duplicateFaces),
               new StackLayoutItem(nonManifoldEdges),
               new StackLayoutItem(inconsistentNormals),
-              new StackLayoutItem(disjointPints),
+              new StackLayoutItem(disjointPieces),
               new StackLayoutItem(repairBtn),
               new StackLayoutItem(undoBtn),
               new StackLayoutItem(new Label()),
