@@ -308,14 +308,14 @@ namespace Commands.UI.DocumentProperties
       if (Document is null)
         Document = RhinoDoc.ActiveDoc;
 
-      foreach (var dlt in Document.HatchPatterns)
+      foreach (var dhp in Document.HatchPatterns)
       {
         // Matching is by exact, case-sensitive name, and only the first item with that name is
         // used.
-        var modified_hatch_item = HatchCollection.FirstOrDefault(c => c.Name == dlt.Name);
+        var modified_hatch_item = HatchCollection.FirstOrDefault(c => c.Name == dhp.Name);
         if (modified_hatch_item is not null)
         {
-          UpdateDocumentHatchPattern(dlt, modified_hatch_item);
+          UpdateDocumentHatchPattern(dhp, modified_hatch_item);
         }
       }
     }
