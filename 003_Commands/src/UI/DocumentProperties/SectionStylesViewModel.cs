@@ -3323,11 +3323,11 @@ namespace Commands.UI.DocumentProperties
 
         // Replaced entries are removed from the picker list, including a second row whose text
         // equals the name.
-        foreach (var olt in hatches_to_delete)
+        foreach (var old_hatch in hatches_to_delete)
         {
           // Drop matching entries from the local picker collection.
-          HatchCollection.Remove(olt);
-          var combo_match = HatchCollection.FirstOrDefault(c => c.Text == olt.Name);
+          HatchCollection.Remove(old_hatch);
+          var combo_match = HatchCollection.FirstOrDefault(c => c.Text == old_hatch.Name);
           if (combo_match != null)
           {
             int comboIndex = HatchCollection.IndexOf(combo_match);
