@@ -89,19 +89,19 @@ namespace Commands.Commands.Developer.Galrivel
       var ann = rhobj.Geometry as AnnotationBase;
 
 		  var s = ann.DimensionStyle;
-      var richtest = ann.RichText;
+      var richText = ann.RichText;
       switch (currentfmttype)
       {
         case fmttype.Bold:
           ann.SetBold(bold);
           break;
         case fmttype.Italic:
-          string ritalic = AnnotationBase.FormatRtfString(richtest, false, false, !bold, bold, false, false, false, false, "");
+          string ritalic = AnnotationBase.FormatRtfString(richText, false, false, !bold, bold, false, false, false, false, "");
           ann.RichText=ritalic;
           break;
         case fmttype.Underline:
-          string rliunderline = AnnotationBase.FormatRtfString(richtest, false, false, false, false, !bold, bold, false,false, "");
-          ann.RichText = rliunderline;
+          string runderline = AnnotationBase.FormatRtfString(richText, false, false, false, false, !bold, bold, false,false, "");
+          ann.RichText = runderline;
           break;
         case fmttype.Font:
           ann.SetFacename(bold, currentfacename);
