@@ -205,7 +205,7 @@ namespace Commands.Commands.Developer
                 return Color.FromArgb(r, g, b);
             }
 
-            void fih(object sender, EventArgs e)
+            void OnHueChanged(object sender, EventArgs e)
             {
                 this.UpdateTheme(hueSelector.SelectedKey);
             }
