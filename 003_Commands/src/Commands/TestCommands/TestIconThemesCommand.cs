@@ -25,8 +25,8 @@ namespace Commands.Commands.TestCommands
     protected override Result RunCommand(RhinoDoc doc, RunMode mode)
     {
       var dialog = new ThemeDialog(doc);
-      var dlg = RhinoEtoApp.MainWindowForDocument(doc);
-      return dialog.ShowSemiModal(doc, dlg);
+      var owner = RhinoEtoApp.MainWindowForDocument(doc);
+      return dialog.ShowSemiModal(doc, owner);
     }
 
     #region model
