@@ -418,7 +418,7 @@ namespace Commands.Commands.TestCommands
 
         int lineCount = constrainedLines2d.Length;
         double cpctMult;
-        double nesMult;
+        double epctMult;
         for (int lineIndex = 0; lineIndex < lineCount; ++lineIndex)
         {
           Line line2d = constrainedLines2d[lineIndex];
@@ -478,16 +478,16 @@ namespace Commands.Commands.TestCommands
         // Converts the counts into percentages of all lines. For example, 200 lines with 30
         // compressed gives a cpctMult of 15.
         cpctMult = lineCount > 0 ? 100.0 / lineCount : 0.0;
-        nesMult = cpctMult;
+        epctMult = cpctMult;
         cpctMult *= compressedCount;
-        nesMult *= expandedCount;
-        if (cpctMult + nesMult >= 100)
+        epctMult *= expandedCount;
+        if (cpctMult + epctMult >= 100)
         {
           // With no line in the unchanged band the shares sum to 100. They are scaled to 99.9 in
           // total, so together they never report the whole pattern.
-          double scale = 99.9 / (cpctMult + nesMult); // Subtle: don't let the combined spread equal the entire model
+          double scale = 99.9 / (cpctMult + epctMult); // Subtle: don't let the combined spread equal the entire model
           cpctMult *= scale;
-          nesMult *= scale;
+          epctMult *= scale;
         }
 
         // Averages and maxima are printed as magnitudes. A share below 1 gets one decimal place so
@@ -497,7 +497,7 @@ namespace Commands.Commands.TestCommands
         else
           Rhino.RhinoApp.WriteLine("none");
         if (expandedCount > 0)
-          Rhino.RhinoApp.WriteLine("Expansion: " + (nesMult >= 1.0 ? "average={0:F2}, maximum={1:F2} (in {2:F0} of pattern)" : "average={0:F2}, maximum={1:F2} (in {2:F1} of pattern)"), Math.Abs(expansionSum / expandedCount), Math.Abs(maxExpansion), nesMult);
+          Rhino.RhinoApp.WriteLine("Expansion: " + (epctMult >= 1.0 ? "average={0:F2}, maximum={1:F2} (in {2:F0} of pattern)" : "average={0:F2}, maximum={1:F2} (in {2:F1} of pattern)"), Math.Abs(expansionSum / expandedCount), Math.Abs(maxExpansion), epctMult);
         else
           Rhino.RhinoApp.WriteLine("none");
 
