@@ -157,9 +157,9 @@ namespace Commands.Commands.TestCommands
             else if (nameResult == GetResult.String)
                 name = go.StringResult();
 
-            var exiting_pattern = doc.HatchPatterns.FindName(name);
+            var existing_pattern = doc.HatchPatterns.FindName(name);
             HatchPattern pattern;
-            if (exiting_pattern != null)
+            if (existing_pattern != null)
             {
                 // User chose to abort if the hatch pattern already exists
                 bool replace_pattern = false;
@@ -170,7 +170,7 @@ namespace Commands.Commands.TestCommands
                 if (result != Result.Success || !replace_pattern)
                     return result;
 
-                pattern = exiting_pattern;
+                pattern = existing_pattern;
             }
             else
             {
