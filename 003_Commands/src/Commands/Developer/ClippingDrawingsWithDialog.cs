@@ -244,22 +244,22 @@ namespace Commands.Commands.Developer {
                     // targetPoint itself goes to SetReferencePoint.
                     var autoPoint = boundingBox.Center;
 
-                    var clippingPlaneId = rhObj.Geometry() is ClippingPlaneSurface cp ? cp.Plane : Plane.Unset;
-                    targetPoint = clippingPlaneId.ClosestPoint(targetPoint);
+                    var sectionPlane = rhObj.Geometry() is ClippingPlaneSurface cp ? cp.Plane : Plane.Unset;
+                    targetPoint = sectionPlane.ClosestPoint(targetPoint);
                     // Flipping Z and Y keeps X, so the frame stays right-handed (X × -Y = -Z) and
                     // the section is seen from the side the plane faces.
-                    clippingPlaneId.ZAxis = -clippingPlaneId.ZAxis;
-                    clippingPlaneId.YAxis = -clippingPlaneId.YAxis;
-                    clippingPlaneId.Origin = targetPoint;
+                    sectionPlane.ZAxis = -sectionPlane.ZAxis;
+                    sectionPlane.YAxis = -sectionPlane.YAxis;
+                    sectionPlane.Origin = targetPoint;
                     // Origin and axes were changed directly, so the plane equation is refreshed
                     // before the frame is used for ClosestPoint and PlaneToPlane.
-                    clippingPlaneId.UpdateEquation();
+                    sectionPlane.UpdateEquation();
 
                     var worldPlane = Plane.WorldXY;
                     // targetPoint already lies on this plane, so this origin is targetPoint
                     // itself.
-                    worldPlane.Origin = clippingPlaneId.ClosestPoint(targetPoint);
-                    var xform0 = Transform.PlaneToPlane(clippingPlaneId, worldPlane);
+                    worldPlane.Origin = sectionPlane.ClosestPoint(targetPoint);
+                    var xform0 = Transform.PlaneToPlane(sectionPlane, worldPlane);
                     //bbox arrives on the section's clip plane after AddSection; flatten to WorldXY before placing or prompting
                     boundingBox.Transform(xform0);
                     // Projecting onto WorldXY sets Z to zero so the rectangle is flat for the
