@@ -193,16 +193,16 @@ namespace Commands.Commands.Developer
 
       // Color by layer: checked when all take their color from the layer,
       // unchecked when none do, indeterminate for a mix.
-      int colorByLayer = selected.FindAll(
+      int colorByLayerCount = selected.FindAll(
         o => o.Attributes.ColorSource == ObjectColorSource.ColorFromLayer).Count;
       AddDescription("Color by layer");
       // The box needs no objects of its own, since on click it acts on the current selection.
       var byLayerBox = new PropertiesByLayerCheckBox();
-      if (colorByLayer == selected.Count)
+      if (colorByLayerCount == selected.Count)
       {
         byLayerBox.CheckState = UserInterfaceCheckState.Checked;
       }
-      else if (colorByLayer == 0)
+      else if (colorByLayerCount == 0)
       {
         byLayerBox.CheckState = UserInterfaceCheckState.Unchecked;
       }
