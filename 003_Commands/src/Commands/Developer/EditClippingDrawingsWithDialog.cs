@@ -337,7 +337,7 @@ namespace Commands.Commands.Developer
                 gx.AcceptNothing(true);
 
                 // Add options
-                var yesNoYes = new OptionToggle(data.InPlace,
+                var inPlaceNoYes = new OptionToggle(data.InPlace,
                     Localization.LocalizeCommandOptionValue("No", 3754),
                     Localization.LocalizeCommandOptionValue("Yes", 3755));
                 var autoNo = new OptionToggle(data.AutoUpdate,
@@ -368,7 +368,7 @@ namespace Commands.Commands.Developer
                 gx.AddOptionToggle(Localization.LocalizeCommandOptionName(
                     "AutoUpdate", 3719), ref autoNo);
                 gx.AddOptionToggle(Localization.LocalizeCommandOptionName(
-                    "InPlace", 3720), ref yesNoYes);
+                    "InPlace", 3720), ref inPlaceNoYes);
                 gx.AddOptionToggle(Localization.LocalizeCommandOptionName(
                     "ShowLabel", 3721), ref showLabel);
                 // Stays -1 when labels are hidden. The label style branch below then cannot match,
@@ -468,7 +468,7 @@ namespace Commands.Commands.Developer
                     // Any option pick re-reads every visible toggle. A toggle's CurrentValue is
                     // only up to date for the option just clicked, but the others still hold their
                     // starting values, so reading them all does no harm.
-                    data.InPlace = yesNoYes.CurrentValue;
+                    data.InPlace = inPlaceNoYes.CurrentValue;
                     data.AutoUpdate = autoNo.CurrentValue;
                     data.CreateSectionHatch = showNoYes.CurrentValue;
                     data.CreateSectionSurface = fillNoYes.CurrentValue;
