@@ -384,7 +384,7 @@ namespace Commands.Commands.Developer
           var sectionBox = drawing.SectionBoundingBox;
           // The flag selects the box that includes hidden content; the false call gives the
           // visible-only box for comparison.
-          var inError = drawing.GetBoundingBox(true);
+          var drawingBox = drawing.GetBoundingBox(true);
           var visible = drawing.GetBoundingBox(false);
 
           RhinoApp.WriteLine("TestClippingDrawingSDKCommon: {0}", planeName);
@@ -398,7 +398,7 @@ namespace Commands.Commands.Developer
           RhinoApp.WriteLine(
             "  section box diagonal {0:F3}, drawing box {1:F3} (visible {2:F3})",
             sectionBox.IsValid ? sectionBox.Diagonal.Length : 0.0,
-            inError.IsValid ? inError.Diagonal.Length : 0.0,
+            drawingBox.IsValid ? drawingBox.Diagonal.Length : 0.0,
             visible.IsValid ? visible.Diagonal.Length : 0.0);
           RhinoApp.WriteLine(
             $"  tags: {tagged} of {added.Count} objects carry a role, {restyled} resolve to a source; restyle round trip: {restyleSame} same, {restyleMismatch} differ");
