@@ -26,17 +26,17 @@ namespace Commands.Commands.Developer
     {
       var control = new NumericUpDownWithTextPanel();
 
-      var type = new CommandDialog();
-      type.Title = "NumericUpDownWithLabel Test";
-      type.Content = control;
-      type.DataContext = control.DataContext;
-      type.MinimumSize = new Size(500, 600);
+      var dialog = new CommandDialog();
+      dialog.Title = "NumericUpDownWithLabel Test";
+      dialog.Content = control;
+      dialog.DataContext = control.DataContext;
+      dialog.MinimumSize = new Size(500, 600);
 
       // Captured before the dialog opens, so the log compares the view model value at start
       // against its value after the dialog closes, whatever way the dialog was dismissed.
       var old_value = control.ViewModel.Value;
 
-      var result = type.ShowModal(RhinoEtoApp.MainWindow);
+      var result = dialog.ShowModal(RhinoEtoApp.MainWindow);
 
       // Compared within RhinoMath.ZeroTolerance instead of with ==, so a value that only drifts in
       // its last bits after a round trip through text parsing is not reported as changed.

@@ -62,7 +62,7 @@ namespace Commands.Commands.Developer
       panel.AddRow("Fill Style", CreateDropDown("Solid", "Linear Gradient", "Radial Gradient"));
 
       // The command's result is the dialog's result from ShowSemiModal, not a fixed Success.
-      var x = new CommandDialog
+      var dialog = new CommandDialog
       {
         Title = "Test Property Editor Panel",
         Resizable = true,
@@ -71,7 +71,7 @@ namespace Commands.Commands.Developer
         ClientSize = new Size(420, 640),
         Content = panel
       };
-      return x.ShowSemiModal(doc, RhinoEtoApp.MainWindow);
+      return dialog.ShowSemiModal(doc, RhinoEtoApp.MainWindow);
     }
 
     /// <summary>
