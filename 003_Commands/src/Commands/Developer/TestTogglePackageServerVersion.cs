@@ -16,20 +16,20 @@ namespace Commands.Commands.Developer
         .GetPluginSettings(RhinoApp.CurrentRhinoId, false)
         .GetChild("Options")
         .GetChild("PackageManager");
-      string oldServer = packageSettings.GetString("Sources");
-      string oldServerString = oldServer;
+      string server = packageSettings.GetString("Sources");
+      string oldServer = server;
       string newServer = "https://yak.rhino3d.com";
       string serverVersion = "/v2";
       // Toggles between the bare address and that address plus "/v2". Any other stored value is
       // replaced by the bare address, so it takes two runs to reach "/v2".
-      if (oldServer == newServer)
-        oldServer += serverVersion;
+      if (server == newServer)
+        server += serverVersion;
       else
-        oldServer = newServer;
+        server = newServer;
 
-      packageSettings.SetString("Sources", oldServer);
+      packageSettings.SetString("Sources", server);
 
-      RhinoApp.WriteLine(oldServerString + " -> " + oldServer);
+      RhinoApp.WriteLine(oldServer + " -> " + server);
 
       return Result.Success;
     }
