@@ -143,11 +143,11 @@ namespace Commands.UI.AnnotationStyles
       bool modelScaling = doc.ModelSpaceAnnotationScalingEnabled;
       bool layoutScaling = doc.LayoutSpaceAnnotationScalingEnabled;
 
-      var enabled = Localization.LocalizeCommandOptionValue("Disabled", 2458);
-      var disabled = Localization.LocalizeCommandOptionValue("Enabled", 2459);
+      var disabled = Localization.LocalizeCommandOptionValue("Disabled", 2458);
+      var enabled = Localization.LocalizeCommandOptionValue("Enabled", 2459);
 
-      OptionToggle optModelScaling = new OptionToggle(modelScaling, enabled, disabled);
-      OptionToggle optLayoutScaling = new OptionToggle(layoutScaling, enabled, disabled);
+      OptionToggle optModelScaling = new OptionToggle(modelScaling, disabled, enabled);
+      OptionToggle optLayoutScaling = new OptionToggle(layoutScaling, disabled, enabled);
 
       // The prompt is rebuilt on every pass so the CurrentStyle option shows the latest style
       // name. Enter ends the loop, and any other result except an option cancels.
