@@ -175,14 +175,14 @@ namespace Commands.UI.DocumentProperties
           return true;
         });
 
-        var cast = (SelectedSortMode == 1)
+        var sorted = (SelectedSortMode == 1)
           ? filtered.OrderByDescending(h => h.AlwaysModelDistances).ThenBy(h => h.Name, StringComparer.CurrentCultureIgnoreCase)
           : filtered.OrderBy(h => h.Name, StringComparer.CurrentCultureIgnoreCase);
 
         // A new FilterCollection is built and change notification is raised on each call. The list
         // is materialised first, so later edits to HatchCollection do not show up until the next
         // call.
-        m_filtered_collection = new FilterCollection<HatchItem>(cast.ToList());
+        m_filtered_collection = new FilterCollection<HatchItem>(sorted.ToList());
         RaisePropertyChanged(nameof(FilteredCollection));
         m_filtered_collection.Refresh();
       }
