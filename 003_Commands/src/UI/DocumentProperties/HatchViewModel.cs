@@ -701,8 +701,8 @@ namespace Commands.UI.DocumentProperties
         button.Visible = false;
       }
 
-      var doc_layer_str = Rhino.UI.Localization.LocalizeString("Document Hatch Pattern", 1815);
-      var imported_layer_str = Rhino.UI.Localization.LocalizeString("Imported Hatch Pattern", 1816);
+      var doc_hatch_str = Rhino.UI.Localization.LocalizeString("Document Hatch Pattern", 1815);
+      var imported_hatch_str = Rhino.UI.Localization.LocalizeString("Imported Hatch Pattern", 1816);
       var message_str =
         string.Format(Rhino.UI.Localization.LocalizeString("A hatch pattern named {0} already exists.\nDo you want to replace it with a new definition?", 1858),
         oldHatch.Name);
@@ -736,9 +736,9 @@ namespace Commands.UI.DocumentProperties
       var newHatchPatternControl = new DrawHatchPattern(newHatch.HatchPattern) { Size = item_size };
       newHatchPanel.Content = newHatchPatternControl;
 
-      hatch_panel.Items.Add(doc_layer_str + " " + oldHatch.Name);
+      hatch_panel.Items.Add(doc_hatch_str + " " + oldHatch.Name);
       hatch_panel.Items.Add(oldHatchPanel);
-      hatch_panel.Items.Add(imported_layer_str + " " + newHatch.Name);
+      hatch_panel.Items.Add(imported_hatch_str + " " + newHatch.Name);
       hatch_panel.Items.Add(newHatchPanel);
 
       int btn_selection = 0;
