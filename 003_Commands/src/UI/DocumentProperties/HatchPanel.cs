@@ -1033,12 +1033,12 @@ namespace Commands.UI.DocumentProperties
       };
       purge_button.Click += OnPurgeUnusedClicked;
       
-      var diplay_setting_glyph_itm = new CheckMenuItem()
+      var display_setting_glyph_itm = new CheckMenuItem()
       {
         Text = Localization.LocalizeString("Previews Show Pattern Unit Icon", 3034),
         Checked = HatchGrid.DrawSpaceOverlayGlyph
       };
-      diplay_setting_glyph_itm.Click += (_, _) =>
+      display_setting_glyph_itm.Click += (_, _) =>
       {
         // Both preview options are static on HatchGrid. They are shared by every grid and need the
         // previews reloaded to show.
@@ -1046,12 +1046,12 @@ namespace Commands.UI.DocumentProperties
         m_hatch_grid.ReloadPatternPreviews();
       };
 
-      var diplay_setting_outline_itm = new CheckMenuItem()
+      var display_setting_outline_itm = new CheckMenuItem()
       {
         Text = Localization.LocalizeString("Previews Show Pattern Unit Outline Color", 3035),
         Checked = HatchGrid.DrawColorOutline
       };
-      diplay_setting_outline_itm.Click += (_, _) =>
+      display_setting_outline_itm.Click += (_, _) =>
       {
         HatchGrid.DrawColorOutline = !HatchGrid.DrawColorOutline;
         m_hatch_grid.ReloadPatternPreviews();
@@ -1092,8 +1092,8 @@ namespace Commands.UI.DocumentProperties
         contextMenu.Items.AddSeparator();
       }
       
-      contextMenu.Items.Add(diplay_setting_outline_itm);
-      contextMenu.Items.Add(diplay_setting_glyph_itm);
+      contextMenu.Items.Add(display_setting_outline_itm);
+      contextMenu.Items.Add(display_setting_glyph_itm);
 
       contextMenu.Show(m_hatch_grid, location);
     }
