@@ -48,8 +48,8 @@ namespace Commands.UI
     };
 
     private Icon m_img_digitizer;
-    private Icon m_img_diplay_engine;
-    private Icon m_img_diplay_pipeline;
+    private Icon m_img_display_engine;
+    private Icon m_img_display_pipeline;
     private Icon m_img_file_export;
     private Icon m_img_file_import;
     private Icon m_img_render;
@@ -1225,8 +1225,8 @@ namespace Commands.UI
       var size = new Size(16, 16);
 
       m_img_digitizer = Rhino.Resources.Assets.Rhino.Eto.Icons.TryGet(Rhino.Resources.ResourceIds.PluginDigitizeSvg, size);
-      m_img_diplay_engine = Rhino.Resources.Assets.Rhino.Eto.Icons.TryGet(Rhino.Resources.ResourceIds.PluginDisplayEnginePng);
-      m_img_diplay_pipeline = Rhino.Resources.Assets.Rhino.Eto.Icons.TryGet(Rhino.Resources.ResourceIds.PluginDisplayPipelineSvg, size);
+      m_img_display_engine = Rhino.Resources.Assets.Rhino.Eto.Icons.TryGet(Rhino.Resources.ResourceIds.PluginDisplayEnginePng);
+      m_img_display_pipeline = Rhino.Resources.Assets.Rhino.Eto.Icons.TryGet(Rhino.Resources.ResourceIds.PluginDisplayPipelineSvg, size);
       m_img_file_export = Rhino.Resources.Assets.Rhino.Eto.Icons.TryGet(Rhino.Resources.ResourceIds.PluginExportSvg, size);
       m_img_file_import = Rhino.Resources.Assets.Rhino.Eto.Icons.TryGet(Rhino.Resources.ResourceIds.PluginImportSvg, size);
       m_img_render = Rhino.Resources.Assets.Rhino.Eto.Icons.TryGet(Rhino.Resources.ResourceIds.PluginRenderSvg, size);
@@ -1321,10 +1321,10 @@ namespace Commands.UI
           return m_img_digitizer;
 
         case PlugInType.DisplayEngine:
-          return m_img_diplay_engine;
+          return m_img_display_engine;
 
         case PlugInType.DisplayPipeline:
-          return m_img_diplay_pipeline;
+          return m_img_display_pipeline;
 
         case PlugInType.FileExport:
           return m_img_file_export;
