@@ -76,8 +76,8 @@ namespace Commands.UI
       {
         // Reads the package from the button's current data context, so the click acts on whatever
         // package is shown now.
-        var packageTest = (sender as Button) as BindableWidget;
-        var package = packageTest?.DataContext as PackageInformation;
+        var button = (sender as Button) as BindableWidget;
+        var package = button?.DataContext as PackageInformation;
         if (package == null)
           return;
         // Expects the view model two parents up; without it, installs go to the default Yak API
