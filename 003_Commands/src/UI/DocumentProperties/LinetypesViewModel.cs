@@ -1660,9 +1660,9 @@ internal class LinetypesViewModel : ViewModel
       // until the name is free, ignoring case, in both the list and the document.
       next_lt_name = string.Format("{0} {1:D2}", base_name_text, index);
       var model_name_exists = LineTypeCollection.Count(c => string.Equals(c.Name, next_lt_name, StringComparison.InvariantCultureIgnoreCase)) > 0;
-      var eval_name_exists = Document.Linetypes.Count(c => string.Equals(c.Name, next_lt_name, StringComparison.InvariantCultureIgnoreCase)) > 0;
+      var doc_name_exists = Document.Linetypes.Count(c => string.Equals(c.Name, next_lt_name, StringComparison.InvariantCultureIgnoreCase)) > 0;
 
-      if (!model_name_exists && !eval_name_exists)
+      if (!model_name_exists && !doc_name_exists)
       {
         break;
       }
@@ -1747,9 +1747,9 @@ internal class LinetypesViewModel : ViewModel
     {
       next_lt_name = string.Format("{0} {1:D2}", base_name, index);
       var model_name_exists = LineTypeCollection.Count(c => string.Equals(c.Name, next_lt_name, StringComparison.InvariantCultureIgnoreCase)) > 0;
-      var eval_name_exists = Document.Linetypes.Count(c => string.Equals(c.Name, next_lt_name, StringComparison.InvariantCultureIgnoreCase)) > 0;
+      var doc_name_exists = Document.Linetypes.Count(c => string.Equals(c.Name, next_lt_name, StringComparison.InvariantCultureIgnoreCase)) > 0;
 
-      if (!model_name_exists && !eval_name_exists)
+      if (!model_name_exists && !doc_name_exists)
       {
         break;
       }
