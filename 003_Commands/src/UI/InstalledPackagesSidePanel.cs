@@ -76,7 +76,7 @@ namespace Commands.UI
       {
         // Reads the package from the button's current data context, so the click acts on whatever
         // package is shown now.
-        var button = (sender as Button) as BindableWidget;
+        var button = sender as Button;
         var package = button?.DataContext as PackageInformation;
         if (package == null)
           return;
