@@ -490,7 +490,7 @@ namespace Commands.UI
                 sb.AppendLine(fileType);
             txtArea_fileTypes.Text = sb.ToString();
 
-            var assembly_directory = GetType().Assembly;
+            var assembly = GetType().Assembly;
 
             var command_icon = RhinoIcons.TryGet(ResourceIds.CommandsPng);
             var type_icon = RhinoIcons.TryGet(ResourceIds.FolderopenPng);
