@@ -212,7 +212,7 @@ namespace Commands.UI
                              },
                              Spacing = new Size(spacing, spacing)
                            };
-        var heightNumeric2 = new TableLayout
+        var heightTable = new TableLayout
                              {
                                Rows =
                                {
@@ -238,7 +238,7 @@ namespace Commands.UI
         }
 
         layout.Rows.Add(new TableRow(new TableCell(widthLabel), new TableCell(numericTable)));
-        layout.Rows.Add(new TableRow(new TableCell(heightLabel), new TableCell(heightNumeric2)));
+        layout.Rows.Add(new TableRow(new TableCell(heightLabel), new TableCell(heightTable)));
         if (!editMode)
         {
           layout.Rows.Add(new TableRow(detailSpacingLabel,
