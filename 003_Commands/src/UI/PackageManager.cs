@@ -834,15 +834,15 @@ namespace Commands.UI
         try
         {
           _status.Text = string.Format(Localization.LocalizeString("Downloading {0} ({1})...", 2162), _name, _version);
-          var gs_name = await yak.Version.Download(_name, _version, _pmvm.StrictVersion, logger, _cts.Token);
+          var filename = await yak.Version.Download(_name, _version, _pmvm.StrictVersion, logger, _cts.Token);
 
           _status.Text = string.Format(Localization.LocalizeString("Installing {0} ({1})...", 2163), _name, _version);
-          yak.Install(gs_name);
+          yak.Install(filename);
 
           _status.Text = string.Format(Localization.LocalizeString("Successfully installed {0} ({1})", 2164), _name, _version);
           // Deletion comes after install, so on a failed install the downloaded file is left in
           // place.
-          File.Delete(gs_name);
+          File.Delete(filename);
         }
         catch (TaskCanceledException)
         {
