@@ -906,11 +906,11 @@ namespace Commands.UI
         if (item is not PluginInformation plugin) continue;
         // The load state is read live from Rhino rather than from the cached PluginInformation, so
         // it reflects loads done since the list was built.
-        var plug_isloaded = PlugIn.GetPlugInInfo(plugin.Id);
-        if (!plug_isloaded.IsLoaded)
+        var plug_info = PlugIn.GetPlugInInfo(plugin.Id);
+        if (!plug_info.IsLoaded)
           unloaded_count++;
 
-        plug_isloaded.IsLoadProtected(out var load_protected);
+        plug_info.IsLoadProtected(out var load_protected);
         // Rows that are load protected count toward the "Enable" item and the rest toward
         // "Disable". The menu handlers below call SetLoadProtection with false for Enable and true
         // for Disable.
