@@ -36,9 +36,9 @@ namespace Commands.Commands.Developer
       // afterwards is the merged list.
       HostUtils.AddSearchPathsWithoutDuplicatePackages(ref currentItems, newItems.Select(x => new DirectoryInfo(x)));
 
-      foreach (var newPackage in currentItems)
+      foreach (var searchPath in currentItems)
       {
-        RhinoApp.WriteLine(newPackage);
+        RhinoApp.WriteLine(searchPath);
       }
 
       return Rhino.Commands.Result.Success;
