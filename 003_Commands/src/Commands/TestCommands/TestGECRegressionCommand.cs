@@ -142,7 +142,7 @@ namespace Commands.Commands.TestCommands
         if (Math.Abs(interval.T0 - Expected.T0) > 1E-12 || Math.Abs(interval.T1 - Expected.T1) > 1E-12)
           stringList.Add(string.Format("events {0} gave [{1}, {2}], expected [{3}, {4}]", string.Join(" ", Intervals.Select<Interval, string>(e => string.Format("[{0}, {1}]", e.T0, e.T1))), interval.T0, interval.T1, Expected.T0, Expected.T1));
       }
-      return stringList.Count == 0 ? (string) null : string.Join("; ", stringList);
+      return stringList.Count == 0 ? null : string.Join("; ", stringList);
     }
 
     /// <summary>
@@ -153,7 +153,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string AngleToleranceChangeReevaluates()
     {
-      using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, TestGECRegressionCommand.KinkedStrips(1.0), p => p.ATol = 0.2);
         double before = TestGECRegressionCommand.SharedEdgeMaxRel(vm);
@@ -161,14 +161,14 @@ namespace Commands.Commands.TestCommands
         double after = TestGECRegressionCommand.SharedEdgeMaxRel(vm);
         // A separate headless document keeps the reference evaluation free of the first model's
         // state.
-        using (RhinoDoc freshDoc = RhinoDoc.CreateHeadless((string) null))
+        using (RhinoDoc freshDoc = RhinoDoc.CreateHeadless(null))
         {
           double fresh = TestGECRegressionCommand.SharedEdgeMaxRel(TestGECRegressionCommand.NewEvaluatedModel(freshDoc, TestGECRegressionCommand.KinkedStrips(1.0), p => p.ATol = 2.0));
           if (double.IsNaN(before) || double.IsNaN(after) || double.IsNaN(fresh))
             return "no evaluation on the shared edge";
           if (Math.Abs(fresh - before) < 0.1)
             return string.Format("test geometry does not depend on the G1 tolerance (G2 deviation {0} at 0.2, {1} at 2)", before, fresh);
-          return Math.Abs(after - fresh) <= 1E-09 ? (string) null : string.Format("after changing the G1 tolerance the G2 deviation is {0}; a fresh evaluation gives {1}", after, fresh);
+          return Math.Abs(after - fresh) <= 1E-09 ? null : string.Format("after changing the G1 tolerance the G2 deviation is {0}; a fresh evaluation gives {1}", after, fresh);
         }
       }
     }
@@ -180,7 +180,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string DistanceToleranceChangeReevaluates()
     {
-      using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, TestGECRegressionCommand.KinkedStrips(1.0), (Action<EvaluationSettingsProfile>) null);
         List<EvalDot> dotsBefore = vm.EvaluationDots.ToList<EvalDot>();
@@ -189,7 +189,7 @@ namespace Commands.Commands.TestCommands
         vm.DTol = 0.002;
         if (vm.EvaluationDots.Count == 0)
           return "no evaluation results after changing the G0 tolerance";
-        return vm.EvaluationDots.Any<EvalDot>(d => dotsBefore.Contains(d)) ? "results were not re-evaluated after changing the G0 tolerance" : (string) null;
+        return vm.EvaluationDots.Any<EvalDot>(d => dotsBefore.Contains(d)) ? "results were not re-evaluated after changing the G0 tolerance" : null;
       }
     }
 
@@ -199,20 +199,20 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string RestoreDefaultsReevaluates()
     {
-      using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, TestGECRegressionCommand.KinkedStrips(1.0), p => p.ATol = 2.0);
         double before = TestGECRegressionCommand.SharedEdgeMaxRel(vm);
         vm.ResetProfileToDefault();
         double after = TestGECRegressionCommand.SharedEdgeMaxRel(vm);
-        using (RhinoDoc freshDoc = RhinoDoc.CreateHeadless((string) null))
+        using (RhinoDoc freshDoc = RhinoDoc.CreateHeadless(null))
         {
           double fresh = TestGECRegressionCommand.SharedEdgeMaxRel(TestGECRegressionCommand.NewEvaluatedModel(freshDoc, TestGECRegressionCommand.KinkedStrips(1.0), (Action<EvaluationSettingsProfile>) null));
           if (double.IsNaN(before) || double.IsNaN(after) || double.IsNaN(fresh))
             return "no evaluation on the shared edge";
           if (Math.Abs(fresh - before) < 0.1)
             return string.Format("test geometry does not depend on the G1 tolerance (G2 deviation {0} at 2, {1} at default)", before, fresh);
-          return Math.Abs(after - fresh) <= 1E-09 ? (string) null : string.Format("after Restore Defaults the G2 deviation is {0}; a fresh evaluation gives {1}", after, fresh);
+          return Math.Abs(after - fresh) <= 1E-09 ? null : string.Format("after Restore Defaults the G2 deviation is {0}; a fresh evaluation gives {1}", after, fresh);
         }
       }
     }
@@ -232,7 +232,7 @@ namespace Commands.Commands.TestCommands
       if (results.Count == 0)
         return "no evaluation results";
       int userStrings = surfaces.Sum<Brep>(b => b.Faces.Sum<BrepFace>(f => f.GetUserStrings().Count));
-      return userStrings != 0 ? string.Format("evaluation wrote {0} user strings onto the input faces", userStrings) : (string) null;
+      return userStrings != 0 ? string.Format("evaluation wrote {0} user strings onto the input faces", userStrings) : null;
     }
 
     /// <summary>
@@ -242,7 +242,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string DragKeepsOneResultPerEdge()
     {
-      using (RhinoDoc rhinoDoc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc rhinoDoc = RhinoDoc.CreateHeadless(null))
       {
         Brep[] kinkedStrips = TestGECRegressionCommand.KinkedStrips(1.0);
         GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(rhinoDoc, kinkedStrips, (Action<EvaluationSettingsProfile>) null);
@@ -262,7 +262,7 @@ namespace Commands.Commands.TestCommands
         movedBack.Translate(0.0, 0.2, 0.0);
         vm.Session.RefreshSurfaceWithFaces(edited, movedBack.Faces.ToList<BrepFace>());
         int resultsAfter = TestGECRegressionCommand.ResultsOnSharedEdge(vm);
-        return resultsAfter == 1 ? (string) null : string.Format("{0} results on the shared edge after dragging its partner away and back", resultsAfter);
+        return resultsAfter == 1 ? null : string.Format("{0} results on the shared edge after dragging its partner away and back", resultsAfter);
       }
     }
 
@@ -288,7 +288,7 @@ namespace Commands.Commands.TestCommands
         if (level != expected)
           stringList.Add(string.Format(CultureInfo.InvariantCulture, "gap {0} at G0 tolerance {1} gave {2}, expected {3}", gap, profile.DTol, level, expected));
       }
-      return stringList.Count == 0 ? (string) null : string.Join("; ", stringList);
+      return stringList.Count == 0 ? null : string.Join("; ", stringList);
     }
 
     private static string ListedAndGraphedAgree()
@@ -375,7 +375,7 @@ namespace Commands.Commands.TestCommands
                         withinFilter = maxRel <= profile.CRMax;
                         break;
                     }
-                    string problem = (string) null;
+                    string problem = null;
                     if (graphed && !listed)
                       problem = "graph but not listed";
                     else if (graphed && !withinFilter)
@@ -396,7 +396,7 @@ namespace Commands.Commands.TestCommands
           }
         }
       }
-      return cases == 0 ? (string) null : string.Format("{0} cases, e.g. {1}", cases, string.Join("; ", examples));
+      return cases == 0 ? null : string.Format("{0} cases, e.g. {1}", cases, string.Join("; ", examples));
     }
 
     /// <summary>
@@ -405,7 +405,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string Expect(List<int> got, params int[] expected)
     {
-      return !got.SequenceEqual<int>(expected) ? string.Format("got [{0}], expected [{1}]", string.Join<int>(", ", got), string.Join<int>(", ", expected)) : (string) null;
+      return !got.SequenceEqual<int>(expected) ? string.Format("got [{0}], expected [{1}]", string.Join<int>(", ", got), string.Join<int>(", ", expected)) : null;
     }
 
     /// <summary>
@@ -468,7 +468,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string MovedPolysurfaceKeepsNumbers()
     {
-      using (RhinoDoc rhinoDoc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc rhinoDoc = RhinoDoc.CreateHeadless(null))
       {
         Brep box = Brep.CreateFromBox(new BoundingBox(0.0, 0.0, 0.0, 1.0, 1.0, 1.0));
         GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(rhinoDoc, new Brep[] { box }, (Action<EvaluationSettingsProfile>) null);
@@ -492,7 +492,7 @@ namespace Commands.Commands.TestCommands
         if (changed != 0 || vm.EvaluationDots.Count != 12)
           str = string.Format("{0} of {1} edges got another number after the move", changed, vm.EvaluationDots.Count);
         else
-          str = (string) null;
+          str = null;
         return str;
       }
     }
@@ -508,7 +508,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string SurroundingIncludesSubD()
     {
-      using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         Guid guid = doc.Objects.AddBrep(TestGECRegressionCommand.Square(0.0, 1.0));
         Mesh mesh = Mesh.CreateFromPlane(new Plane(new Point3d(1.5, 0.5, 0.0), Vector3d.ZAxis), new Interval(-0.5, 0.5), new Interval(-0.5, 0.5), 1, 1);
@@ -519,7 +519,7 @@ namespace Commands.Commands.TestCommands
         {
           guid
         });
-        return continuityViewModel.Session.autoAddedIds.Contains(subD) ? (string) null : "the SubD next to the selected surface is not a neighbour";
+        return continuityViewModel.Session.autoAddedIds.Contains(subD) ? null : "the SubD next to the selected surface is not a neighbour";
       }
     }
 
@@ -529,7 +529,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string FarObjectsAreNotNeighbours()
     {
-      using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         Guid selected = doc.Objects.AddBrep(TestGECRegressionCommand.Square(0.0, 1.0));
         Guid adjacent = doc.Objects.AddBrep(TestGECRegressionCommand.Square(1.0, 2.0));
@@ -542,7 +542,7 @@ namespace Commands.Commands.TestCommands
         });
         if (!continuityViewModel.Session.autoAddedIds.Contains(adjacent))
           return "the adjacent surface is not a neighbour";
-        return continuityViewModel.Session.autoAddedIds.Contains(far) ? "a surface 100 units away is a neighbour" : (string) null;
+        return continuityViewModel.Session.autoAddedIds.Contains(far) ? "a surface 100 units away is a neighbour" : null;
       }
     }
 
@@ -553,7 +553,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string CommandAddsPreselected()
     {
-      using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         Guid first = doc.Objects.AddBrep(TestGECRegressionCommand.Square(0.0, 1.0));
         doc.Objects.AddBrep(TestGECRegressionCommand.Square(1.0, 2.0));
@@ -570,7 +570,7 @@ namespace Commands.Commands.TestCommands
         GlobalEdgeContinuityCommand.TakeInput(doc, viewModel, false);
         if (!viewModel.Session.Guids.Contains(preselected))
           return "the preselected surface is not added";
-        return viewModel.Session.Guids.Contains(first) ? (string) null : "the first surface was dropped";
+        return viewModel.Session.Guids.Contains(first) ? null : "the first surface was dropped";
       }
     }
 
@@ -579,12 +579,12 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string CommandTurnsDisplayOn()
     {
-      using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         GlobalEdgeContinuityViewModel viewModel = TestGECRegressionCommand.NewEvaluatedModel(doc, new Brep[] { TestGECRegressionCommand.Square(0.0, 1.0), TestGECRegressionCommand.Square(1.0, 2.0) }, (Action<EvaluationSettingsProfile>) null);
         viewModel.ConduitVisible = false;
         GlobalEdgeContinuityCommand.TakeInput(doc, viewModel, false);
-        return viewModel.ConduitVisible ? (string) null : "the display stays off";
+        return viewModel.ConduitVisible ? null : "the display stays off";
       }
     }
 
@@ -595,7 +595,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string PatchNumbersOwnResults()
     {
-      using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, new Brep[] { TestGECRegressionCommand.Square(0.0, 1.0), TestGECRegressionCommand.Square(1.0, 2.0), TestGECRegressionCommand.Square(2.0, 3.0) }, (Action<EvaluationSettingsProfile>) null);
         Dictionary<ResultKey, int> user = vm.EvaluationDots.ToDictionary<EvalDot, ResultKey, int>(d => d.Key, d => d.id);
@@ -619,7 +619,7 @@ namespace Commands.Commands.TestCommands
         });
         if (vm.EvaluationDots.Count != user.Count || changed > 0)
           stringList.Add(string.Format("after Patch {0} of {1} user results have another number (numbers {2})", changed, vm.EvaluationDots.Count, string.Join<int>(",", vm.EvaluationDots.Select<EvalDot, int>(d => d.id).OrderBy<int, int>(n => n))));
-        return stringList.Count == 0 ? (string) null : string.Join("; ", stringList);
+        return stringList.Count == 0 ? null : string.Join("; ", stringList);
       }
     }
 
@@ -630,7 +630,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string PatchSourceUsesProvidedFacesAndSettings()
     {
-      using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         GlobalEdgeContinuityViewModel continuityViewModel = new GlobalEdgeContinuityViewModel(doc);
         TestGECRegressionCommand.UseDefaultSettings(continuityViewModel);
@@ -656,7 +656,7 @@ namespace Commands.Commands.TestCommands
           stringList.Add("the user's settings are not restored");
         if (!continuityViewModel.CanAddObjects() || !continuityViewModel.CanEdit("DTol"))
           stringList.Add("editing is not restored");
-        return stringList.Count == 0 ? (string) null : string.Join("; ", stringList);
+        return stringList.Count == 0 ? null : string.Join("; ", stringList);
       }
     }
 
@@ -676,7 +676,7 @@ namespace Commands.Commands.TestCommands
       List<string> stringList = new List<string>();
       foreach ((string Name, Action<GlobalEdgeContinuityViewModel> Change) in changes)
       {
-        using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+        using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
         {
           GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, TestGECRegressionCommand.KinkedStrips(1.0), (Action<EvaluationSettingsProfile>) null);
           List<EvalDot> before = vm.EvaluationDots.ToList<EvalDot>();
@@ -685,7 +685,7 @@ namespace Commands.Commands.TestCommands
             stringList.Add(Name);
         }
       }
-      return stringList.Count == 0 ? (string) null : "not re-evaluated after changing " + string.Join(", ", stringList);
+      return stringList.Count == 0 ? null : "not re-evaluated after changing " + string.Join(", ", stringList);
     }
 
     /// <summary>
@@ -709,7 +709,7 @@ namespace Commands.Commands.TestCommands
       List<EvaluationSettingsProfile> loaded = EvaluationSettingsProfile.FromJson(EvaluationSettingsProfile.ToJson(new EvaluationSettingsProfile[] { other, last }));
       if (loaded.Count != 2 || loaded[1].Name != "Default" || loaded[1].ATol != 0.5 || loaded[1].G1GraphScale != 7.0 || loaded[1].G0GraphScale != 1.0)
         stringList.Add("saved settings did not load back with the user's last");
-      return stringList.Count == 0 ? (string) null : string.Join("; ", stringList);
+      return stringList.Count == 0 ? null : string.Join("; ", stringList);
     }
 
     /// <summary>
@@ -718,7 +718,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string DragStepUpdatesGridOnce()
     {
-      using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         Brep[] kinkedStrips = TestGECRegressionCommand.KinkedStrips(1.0);
         GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, kinkedStrips, (Action<EvaluationSettingsProfile>) null);
@@ -743,7 +743,7 @@ namespace Commands.Commands.TestCommands
         Brep duplicateBrep = kinkedStrips[1].DuplicateBrep();
         duplicateBrep.Translate(0.0, 0.1, 0.0);
         vm.Session.RefreshSurfaceWithFaces(edited, duplicateBrep.Faces.ToList<BrepFace>());
-        return updates == 1 && withoutSelection == 0 ? (string) null : string.Format("{0} grid updates in one drag step, {1} without the selected edge", updates, withoutSelection);
+        return updates == 1 && withoutSelection == 0 ? null : string.Format("{0} grid updates in one drag step, {1} without the selected edge", updates, withoutSelection);
       }
     }
 
@@ -753,7 +753,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string DragStepKeepsGridRows()
     {
-      using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         Brep[] kinkedStrips = TestGECRegressionCommand.KinkedStrips(1.0);
         GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, kinkedStrips, (Action<EvaluationSettingsProfile>) null);
@@ -771,7 +771,7 @@ namespace Commands.Commands.TestCommands
         if (before != after)
           return "the shared edge's row was replaced";
         EvalDot evalDot = vm.EvaluationDots.First<EvalDot>(d => d.id == after.Id);
-        return after.Tan == evalDot.MaxAngle ? (string) null : string.Format("the row shows angle {0}, the result is {1}", after.Tan, evalDot.MaxAngle);
+        return after.Tan == evalDot.MaxAngle ? null : string.Format("the row shows angle {0}, the result is {1}", after.Tan, evalDot.MaxAngle);
       }
     }
 
@@ -781,7 +781,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string DragStepUsesNearbyFacesOnly()
     {
-      using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         List<Brep> rawGeometry = new List<Brep>();
         for (int x = 0; x < 6; ++x)
@@ -802,7 +802,7 @@ namespace Commands.Commands.TestCommands
           stringList.Add(string.Format("evaluated against {0} faces", vm.Session.LastDragNeighbourFaces));
         if (vm.EvaluationDots.Count != count)
           stringList.Add(string.Format("{0} results after the drag step, {1} before", vm.EvaluationDots.Count, count));
-        return stringList.Count == 0 ? (string) null : string.Join("; ", stringList);
+        return stringList.Count == 0 ? null : string.Join("; ", stringList);
       }
     }
 
@@ -813,7 +813,7 @@ namespace Commands.Commands.TestCommands
     /// </summary>
     private static string UpdateDuringEvaluationIsNotLost()
     {
-      using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         GlobalEdgeContinuityViewModel continuityViewModel = new GlobalEdgeContinuityViewModel(doc);
         TestGECRegressionCommand.UseDefaultSettings(continuityViewModel);
@@ -821,7 +821,7 @@ namespace Commands.Commands.TestCommands
         Brep duplicateBrep = kinkedStrips[1].DuplicateBrep();
         duplicateBrep.Translate(0.0, 0.0, 1.0);
         continuityViewModel.DataProvider = new TestGECRegressionCommand.UpdatingProvider(kinkedStrips[0], kinkedStrips[1], duplicateBrep);
-        return double.IsNaN(TestGECRegressionCommand.SharedEdgeMaxRel(continuityViewModel)) ? (string) null : "the shared edge of the data before the update is shown";
+        return double.IsNaN(TestGECRegressionCommand.SharedEdgeMaxRel(continuityViewModel)) ? null : "the shared edge of the data before the update is shown";
       }
     }
 
@@ -834,7 +834,7 @@ namespace Commands.Commands.TestCommands
     {
       Point3d rightEdge;
       int number;
-      using (RhinoDoc doc = RhinoDoc.CreateHeadless((string) null))
+      using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         Brep dragged = Brep.CreateFromCornerPoints(new Point3d(0.0, 0.0, 0.0), new Point3d(1.0, 0.0, 0.0), new Point3d(1.0, 1.0, 0.0), new Point3d(0.0, 1.0, 0.0), 0.001);
         Brep right = Brep.CreateFromCornerPoints(new Point3d(1.0, 0.0, 0.0), new Point3d(2.0, 0.0, 0.0), new Point3d(2.0, 1.0, 0.0), new Point3d(1.0, 1.0, 0.0), 0.001);
@@ -868,7 +868,7 @@ namespace Commands.Commands.TestCommands
         int onRightEdge = viewModel.EvaluationDots.Count<EvalDot>(d => d.Position.DistanceTo(rightEdge) < 0.01);
         if (onRightEdge != 1)
           return string.Format("{0} results on the right edge after it came back", onRightEdge);
-        return viewModel.EvaluationDots.Any<EvalDot>(d => d.id == number && d.Position.DistanceTo(rightEdge) < 0.01) ? (string) null : "the returned edge has another number";
+        return viewModel.EvaluationDots.Any<EvalDot>(d => d.id == number && d.Position.DistanceTo(rightEdge) < 0.01) ? null : "the returned edge has another number";
       }
     }
 
