@@ -3415,7 +3415,7 @@ namespace Commands.UI.DocumentProperties
         HorizontalContentAlignment = HorizontalAlignment.Left,
         Padding = new Padding(6, 4, 0, 6)
       };
-      dialog_layout.Items.Add((Control)message_layout);
+      dialog_layout.Items.Add(message_layout);
 
       var content_layout = new StackLayout
       {
@@ -3444,9 +3444,9 @@ namespace Commands.UI.DocumentProperties
       import_grid_panel.Content = import_grid_bmp;
 
       content_layout.Items.Add(lbl_doc + " " + oldHatch.Name);
-      content_layout.Items.Add((Control)grid_panel);
+      content_layout.Items.Add(grid_panel);
       content_layout.Items.Add(lbl_imported + " " + newHatch.Name);
-      content_layout.Items.Add((Control)import_grid_panel);
+      content_layout.Items.Add(import_grid_panel);
 
       int btnselection = 0;
 
