@@ -41,8 +41,8 @@ namespace Commands.UI
                 Padding = RhinoLayout.Padding(RhinoLayout.PaddingType.DefaultDialog),
                 Title = Localization.LocalizeString("Rebuild", 1498),
                 Content = ui,
-                DefaultButton = ((Container)ui).FindChild<Button>("btnOK"),
-                AbortButton = ((Container)ui).FindChild<Button>("btnCancel"),
+                DefaultButton = ui.FindChild<Button>("btnOK"),
+                AbortButton = ui.FindChild<Button>("btnCancel"),
                 AutoSize = true,
             };
 
