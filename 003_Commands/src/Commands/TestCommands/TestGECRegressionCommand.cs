@@ -182,7 +182,7 @@ namespace Commands.Commands.TestCommands
     {
       using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
-        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, TestGECRegressionCommand.KinkedStrips(1.0), (Action<EvaluationSettingsProfile>) null);
+        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, TestGECRegressionCommand.KinkedStrips(1.0), null);
         List<EvalDot> dotsBefore = vm.EvaluationDots.ToList<EvalDot>();
         if (dotsBefore.Count == 0)
           return "no evaluation results";
@@ -207,7 +207,7 @@ namespace Commands.Commands.TestCommands
         double after = TestGECRegressionCommand.SharedEdgeMaxRel(vm);
         using (RhinoDoc freshDoc = RhinoDoc.CreateHeadless(null))
         {
-          double fresh = TestGECRegressionCommand.SharedEdgeMaxRel(TestGECRegressionCommand.NewEvaluatedModel(freshDoc, TestGECRegressionCommand.KinkedStrips(1.0), (Action<EvaluationSettingsProfile>) null));
+          double fresh = TestGECRegressionCommand.SharedEdgeMaxRel(TestGECRegressionCommand.NewEvaluatedModel(freshDoc, TestGECRegressionCommand.KinkedStrips(1.0), null));
           if (double.IsNaN(before) || double.IsNaN(after) || double.IsNaN(fresh))
             return "no evaluation on the shared edge";
           if (Math.Abs(fresh - before) < 0.1)
@@ -245,7 +245,7 @@ namespace Commands.Commands.TestCommands
       using (RhinoDoc rhinoDoc = RhinoDoc.CreateHeadless(null))
       {
         Brep[] kinkedStrips = TestGECRegressionCommand.KinkedStrips(1.0);
-        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(rhinoDoc, kinkedStrips, (Action<EvaluationSettingsProfile>) null);
+        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(rhinoDoc, kinkedStrips, null);
         // Same rule as DraggedStrip: the mirrored strip is the one reaching below x = -0.1.
         Guid edited = vm.Session.Guids.First<Guid>(g => rhinoDoc.Objects.FindId(g)?.Geometry is Brep brep && brep.GetBoundingBox(true).Min.X < -0.1);
         int resultsBefore = TestGECRegressionCommand.ResultsOnSharedEdge(vm);
@@ -471,7 +471,7 @@ namespace Commands.Commands.TestCommands
       using (RhinoDoc rhinoDoc = RhinoDoc.CreateHeadless(null))
       {
         Brep box = Brep.CreateFromBox(new BoundingBox(0.0, 0.0, 0.0, 1.0, 1.0, 1.0));
-        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(rhinoDoc, new Brep[] { box }, (Action<EvaluationSettingsProfile>) null);
+        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(rhinoDoc, new Brep[] { box }, null);
         Guid boxId = vm.Session.Guids.First<Guid>();
         Dictionary<ResultKey, int> before = vm.EvaluationDots.ToDictionary<EvalDot, ResultKey, int>(d => d.Key, d => d.id);
         if (before.Count != 12)
@@ -581,7 +581,7 @@ namespace Commands.Commands.TestCommands
     {
       using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
-        GlobalEdgeContinuityViewModel viewModel = TestGECRegressionCommand.NewEvaluatedModel(doc, new Brep[] { TestGECRegressionCommand.Square(0.0, 1.0), TestGECRegressionCommand.Square(1.0, 2.0) }, (Action<EvaluationSettingsProfile>) null);
+        GlobalEdgeContinuityViewModel viewModel = TestGECRegressionCommand.NewEvaluatedModel(doc, new Brep[] { TestGECRegressionCommand.Square(0.0, 1.0), TestGECRegressionCommand.Square(1.0, 2.0) }, null);
         viewModel.ConduitVisible = false;
         GlobalEdgeContinuityCommand.TakeInput(doc, viewModel, false);
         return viewModel.ConduitVisible ? null : "the display stays off";
@@ -597,7 +597,7 @@ namespace Commands.Commands.TestCommands
     {
       using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
-        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, new Brep[] { TestGECRegressionCommand.Square(0.0, 1.0), TestGECRegressionCommand.Square(1.0, 2.0), TestGECRegressionCommand.Square(2.0, 3.0) }, (Action<EvaluationSettingsProfile>) null);
+        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, new Brep[] { TestGECRegressionCommand.Square(0.0, 1.0), TestGECRegressionCommand.Square(1.0, 2.0), TestGECRegressionCommand.Square(2.0, 3.0) }, null);
         Dictionary<ResultKey, int> user = vm.EvaluationDots.ToDictionary<EvalDot, ResultKey, int>(d => d.Key, d => d.id);
         if (user.Count == 0)
           return "no results for the user's surfaces";
@@ -611,7 +611,7 @@ namespace Commands.Commands.TestCommands
           stringList.Add("no results for Patch");
         else if (vm.EvaluationDots.Min<EvalDot>(d => d.id) != 0)
           stringList.Add(string.Format("Patch's numbers start at {0}", vm.EvaluationDots.Min<EvalDot>(d => d.id)));
-        vm.DataProvider = (IGECDataProvider) null;
+        vm.DataProvider = null;
         int changed = vm.EvaluationDots.Count<EvalDot>(d =>
         {
           int number;
@@ -651,7 +651,7 @@ namespace Commands.Commands.TestCommands
           stringList.Add("a tolerance Patch locks can be edited");
         if (double.IsNaN(TestGECRegressionCommand.SharedEdgeMaxRel(continuityViewModel)))
           stringList.Add("no result on the shared edge");
-        continuityViewModel.DataProvider = (IGECDataProvider) null;
+        continuityViewModel.DataProvider = null;
         if (continuityViewModel.CurrentProfile != currentProfile)
           stringList.Add("the user's settings are not restored");
         if (!continuityViewModel.CanAddObjects() || !continuityViewModel.CanEdit("DTol"))
@@ -678,7 +678,7 @@ namespace Commands.Commands.TestCommands
       {
         using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
         {
-          GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, TestGECRegressionCommand.KinkedStrips(1.0), (Action<EvaluationSettingsProfile>) null);
+          GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, TestGECRegressionCommand.KinkedStrips(1.0), null);
           List<EvalDot> before = vm.EvaluationDots.ToList<EvalDot>();
           Change(vm);
           if (vm.EvaluationDots.Count == 0 || vm.EvaluationDots.Any<EvalDot>(d => before.Contains(d)))
@@ -721,7 +721,7 @@ namespace Commands.Commands.TestCommands
       using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         Brep[] kinkedStrips = TestGECRegressionCommand.KinkedStrips(1.0);
-        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, kinkedStrips, (Action<EvaluationSettingsProfile>) null);
+        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, kinkedStrips, null);
         Guid edited = TestGECRegressionCommand.DraggedStrip(doc, vm);
         vm.SetSelection(vm.EvaluationDots.First<EvalDot>(d => TestGECRegressionCommand.IsOnSharedEdge(d.Position)).id);
         int updates = 0;
@@ -756,7 +756,7 @@ namespace Commands.Commands.TestCommands
       using (RhinoDoc doc = RhinoDoc.CreateHeadless(null))
       {
         Brep[] kinkedStrips = TestGECRegressionCommand.KinkedStrips(1.0);
-        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, kinkedStrips, (Action<EvaluationSettingsProfile>) null);
+        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, kinkedStrips, null);
         Guid edited = TestGECRegressionCommand.DraggedStrip(doc, vm);
         EvalRow before = vm.data.FirstOrDefault<EvalRow>(r => TestGECRegressionCommand.IsOnSharedEdge(vm.EvaluationDots.First<EvalDot>(d => d.id == r.Id).Position));
         if (before == null)
@@ -789,7 +789,7 @@ namespace Commands.Commands.TestCommands
           for (int y = 0; y < 6; ++y)
             rawGeometry.Add(Brep.CreateFromCornerPoints(new Point3d((double) x, (double) y, 0.0), new Point3d((double) (x + 1), (double) y, 0.0), new Point3d((double) (x + 1), (double) (y + 1), 0.0), new Point3d((double) x, (double) (y + 1), 0.0), 0.001));
         }
-        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, rawGeometry, (Action<EvaluationSettingsProfile>) null);
+        GlobalEdgeContinuityViewModel vm = TestGECRegressionCommand.NewEvaluatedModel(doc, rawGeometry, null);
         Guid edited = vm.Session.Guids.First<Guid>(g => doc.Objects.FindId(g).Geometry.GetBoundingBox(true).Min.DistanceTo(new Point3d(3.0, 3.0, 0.0)) < 0.01);
         int count = vm.EvaluationDots.Count;
         Brep duplicateBrep = ((Brep) doc.Objects.FindId(edited).Geometry).DuplicateBrep();
@@ -839,7 +839,7 @@ namespace Commands.Commands.TestCommands
         Brep dragged = Brep.CreateFromCornerPoints(new Point3d(0.0, 0.0, 0.0), new Point3d(1.0, 0.0, 0.0), new Point3d(1.0, 1.0, 0.0), new Point3d(0.0, 1.0, 0.0), 0.001);
         Brep right = Brep.CreateFromCornerPoints(new Point3d(1.0, 0.0, 0.0), new Point3d(2.0, 0.0, 0.0), new Point3d(2.0, 1.0, 0.0), new Point3d(1.0, 1.0, 0.0), 0.001);
         Brep top = Brep.CreateFromCornerPoints(new Point3d(0.0, 1.0, 0.0), new Point3d(1.0, 1.0, 0.0), new Point3d(1.0, 2.0, 0.0), new Point3d(0.0, 2.0, 0.0), 0.001);
-        GlobalEdgeContinuityViewModel viewModel = TestGECRegressionCommand.NewEvaluatedModel(doc, new Brep[] { dragged, right, top }, (Action<EvaluationSettingsProfile>) null);
+        GlobalEdgeContinuityViewModel viewModel = TestGECRegressionCommand.NewEvaluatedModel(doc, new Brep[] { dragged, right, top }, null);
         Guid edited = viewModel.Session.Guids.First<Guid>(g => doc.Objects.FindId(g).Geometry.GetBoundingBox(true).Min.DistanceTo(Point3d.Origin) < 0.01);
         rightEdge = new Point3d(1.0, 0.5, 0.0);
         EvalDot evalDot = viewModel.EvaluationDots.FirstOrDefault<EvalDot>(d => d.Position.DistanceTo(rightEdge) < 0.01);
