@@ -2481,25 +2481,25 @@ namespace Commands.UI.DocumentProperties
 
       // The default boundary color of a new style is the swatch color for the By Object, None and
       // Viewport rows.
-      var hatchColor = new SectionStyle().BoundaryColor.ToEto();
+      var boundaryColor = new SectionStyle().BoundaryColor.ToEto();
 
       if (useByObject)
       {
-        collection.Insert(0, new ObjectPropertySourceItem { Text = m_by_object, UseDiamondSwatch = useDiamond, ShowColors = true, Color = hatchColor, Tag = "ByObject" });
+        collection.Insert(0, new ObjectPropertySourceItem { Text = m_by_object, UseDiamondSwatch = useDiamond, ShowColors = true, Color = boundaryColor, Tag = "ByObject" });
         if (useDiamond)
           collection[0].Image = BitmapHelpers.DrawDiamond(new Size(17, 17), Colors.White, Colors.Gray);
       }
       else
-        collection.Insert(0, new ObjectPropertySourceItem { Text = m_none, ShowColors = true, UseDiamondSwatch = useDiamond, Color = hatchColor, Tag = "None" });
+        collection.Insert(0, new ObjectPropertySourceItem { Text = m_none, ShowColors = true, UseDiamondSwatch = useDiamond, Color = boundaryColor, Tag = "None" });
 
       // If viewport AND is hatch pattern
       if (includeViewport && useByObject)
       {
-        collection.Insert(1, new ObjectPropertySourceItem { Text = m_viewport, ShowColors = true, Color = hatchColor, Image = Rhino.Resources.Assets.Rhino.Eto.Bitmaps.TryGet(Rhino.Resources.ResourceIds.DisplayDisplayPanelSvg, new Size(16, 16)), Tag = "Viewport" });
+        collection.Insert(1, new ObjectPropertySourceItem { Text = m_viewport, ShowColors = true, Color = boundaryColor, Image = Rhino.Resources.Assets.Rhino.Eto.Bitmaps.TryGet(Rhino.Resources.ResourceIds.DisplayDisplayPanelSvg, new Size(16, 16)), Tag = "Viewport" });
       }
       else if (includeViewport)
       {
-        collection.Insert(0, new ObjectPropertySourceItem { Text = m_viewport, ShowColors = true, Color = hatchColor, Image = Rhino.Resources.Assets.Rhino.Eto.Bitmaps.TryGet(Rhino.Resources.ResourceIds.DisplayDisplayPanelSvg, new Size(16, 16)), Tag = "Viewport" });
+        collection.Insert(0, new ObjectPropertySourceItem { Text = m_viewport, ShowColors = true, Color = boundaryColor, Image = Rhino.Resources.Assets.Rhino.Eto.Bitmaps.TryGet(Rhino.Resources.ResourceIds.DisplayDisplayPanelSvg, new Size(16, 16)), Tag = "Viewport" });
       }
 
       return collection;
