@@ -294,10 +294,10 @@ namespace Commands.Commands.Developer
       if( null != settings )
       {
         // Set the True value to whatever the default value is if we aren't using the overriden settings
-        OptionToggle disableEasyDrawingToggle = new OptionToggle(settings.GetBool(SPLASH_CARD_VISIBILITY_OVERRIDE_KEY, true), Localization.LocalizeCommandOptionName("No", 3287), Localization.LocalizeCommandOptionName("Yes", 3288));
+        OptionToggle showCardsToggle = new OptionToggle(settings.GetBool(SPLASH_CARD_VISIBILITY_OVERRIDE_KEY, true), Localization.LocalizeCommandOptionName("No", 3287), Localization.LocalizeCommandOptionName("Yes", 3288));
         GetOption gs = new GetOption();
         gs.SetCommandPrompt(Localization.LocalizeString("Select Option", 3285));
-        int toggle = gs.AddOptionToggle(Localization.LocalizeCommandOptionName("ShowCards", 3289), ref disableEasyDrawingToggle);
+        int toggle = gs.AddOptionToggle(Localization.LocalizeCommandOptionName("ShowCards", 3289), ref showCardsToggle);
         while (GetResult.Option == gs.Get())
         {
           int index = gs.Option().Index;
@@ -305,7 +305,7 @@ namespace Commands.Commands.Developer
           if (toggle == index)
           {
             // Saved on every toggle click, not only when the command ends.
-            settings.SetBool(SPLASH_CARD_VISIBILITY_OVERRIDE_KEY, disableEasyDrawingToggle.CurrentValue);
+            settings.SetBool(SPLASH_CARD_VISIBILITY_OVERRIDE_KEY, showCardsToggle.CurrentValue);
           }
         }
       }
