@@ -1019,7 +1019,7 @@ namespace Commands.Commands.TestCommands
       {
         get
         {
-          return (EvaluationSettingsProfile) null;
+          return null;
         }
       }
 
