@@ -41,7 +41,7 @@ namespace Commands.Commands.Developer.Bill
     /// </summary>
     static Brep[] Run(Rh74782CheckLog log, string name, IList<Curve> curves, out int[][] map)
     {
-      var breps = Brep.CreatePlanarBrepsWithIndexMap(curves, 0.001, out map);
+      var breps = Brep.CreatePlanarBrepsWithIndexMap(curves, Rh71169.Tol, out map);
 
       RhinoApp.WriteLine("");
       RhinoApp.WriteLine("{0}: {1} brep(s), map {2}", name, breps == null ? 0 : breps.Length, Rh71169.Show(map));
@@ -215,7 +215,7 @@ namespace Commands.Commands.Developer.Bill
       try
       {
         int[][] map;
-        Brep.CreatePlanarBrepsWithIndexMap(new Curve[] { Rh71169.Rect(0, 0, 10, 10), null }, 0.001, out map);
+        Brep.CreatePlanarBrepsWithIndexMap(new Curve[] { Rh71169.Rect(0, 0, 10, 10), null }, Rh71169.Tol, out map);
       }
       catch (ArgumentException) { threw = true; }
       log.Check("7: a null curve throws ArgumentException", threw);
