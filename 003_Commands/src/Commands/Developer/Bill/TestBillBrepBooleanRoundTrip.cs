@@ -51,7 +51,7 @@ namespace Commands.Commands.Developer.Bill
             // exposing the outcome list.
             var untouched = BrepBoolean.Difference(
                 Rh74782.MakeBox(0, 1, 0, 1, 0, 1),
-                new[] { Rh74782.MakeBox(5, 6, 5, 6, 0, 1) }, 0.001);
+                new[] { Rh74782.MakeBox(5, 6, 5, 6, 0, 1) }, Rh74782.Tol);
 
             log.Check("results is not null", untouched != null);
             // A cutter that misses the input still produces one result, the input itself, marked
@@ -78,7 +78,7 @@ namespace Commands.Commands.Developer.Bill
             RhinoApp.WriteLine("Difference, cutter takes a bite");
             var bitten = BrepBoolean.Difference(
                 Rh74782.MakeBox(0, 1, 0, 1, 0, 1),
-                new[] { Rh74782.MakeBox(0.5, 1.5, 0, 1, 0, 1) }, 0.001);
+                new[] { Rh74782.MakeBox(0.5, 1.5, 0, 1, 0, 1) }, Rh74782.Tol);
             log.Check("one result", bitten.Results.Length == 1,
                 $"got {bitten.Results.Length}");
             if (bitten.Results.Length == 1)
@@ -99,12 +99,12 @@ namespace Commands.Commands.Developer.Bill
             // encloses the target entirely and nothing is left after subtraction.
             var target = Rh74782.MakeBox(0.25, 0.75, 0.25, 0.75, 0.25, 0.75);
             var swallower = Rh74782.MakeBox(-1, 2, -1, 2, -1, 2);
-            var consumed = BrepBoolean.Difference(target, new[] { swallower }, 0.001);
+            var consumed = BrepBoolean.Difference(target, new[] { swallower }, Rh74782.Tol);
 
             // reference case, same cutter, input far from it.
             var untouchedCase = BrepBoolean.Difference(
                 Rh74782.MakeBox(0, 1, 0, 1, 0, 1),
-                new[] { Rh74782.MakeBox(5, 6, 5, 6, 0, 1) }, 0.001);
+                new[] { Rh74782.MakeBox(5, 6, 5, 6, 0, 1) }, Rh74782.Tol);
 
             // A swallowed input yields zero results while the run still reports success with no
             // failures. The empty result list alone is what separates "consumed" from "untouched",
@@ -123,10 +123,10 @@ namespace Commands.Commands.Developer.Bill
             // What the pre-change API returns for the SAME two cases.
             var oldUntouched = Brep.CreateBooleanDifference(
                 new[] { Rh74782.MakeBox(0, 1, 0, 1, 0, 1) },
-                new[] { Rh74782.MakeBox(5, 6, 5, 6, 0, 1) }, 0.001);
+                new[] { Rh74782.MakeBox(5, 6, 5, 6, 0, 1) }, Rh74782.Tol);
             var oldConsumed = Brep.CreateBooleanDifference(
                 new[] { target },
-                new[] { swallower }, 0.001);
+                new[] { swallower }, Rh74782.Tol);
             RhinoApp.WriteLine($"  old CreateBooleanDifference: untouched -> " +
                                $"{Describe(oldUntouched)}, consumed -> {Describe(oldConsumed)}");
             // This check passes only when the array-returning method describes the untouched case
@@ -153,7 +153,7 @@ namespace Commands.Commands.Developer.Bill
             RhinoApp.WriteLine("Intersection, overlapping");
             var crossing = BrepBoolean.Intersection(
                 Rh74782.MakeBox(0, 1, 0, 1, 0, 1),
-                new[] { Rh74782.MakeBox(0.5, 1.5, 0, 1, 0, 1) }, 0.001);
+                new[] { Rh74782.MakeBox(0.5, 1.5, 0, 1, 0, 1) }, Rh74782.Tol);
             log.Check("one result", crossing.Results.Length == 1,
                 $"got {crossing.Results.Length}");
             if (crossing.Results.Length == 1)
@@ -174,7 +174,7 @@ namespace Commands.Commands.Developer.Bill
             RhinoApp.WriteLine("Intersection, enclosed input survives whole");
             var whole = BrepBoolean.Intersection(
                 Rh74782.MakeBox(0.25, 0.75, 0.25, 0.75, 0.25, 0.75),
-                new[] { Rh74782.MakeBox(-1, 2, -1, 2, -1, 2) }, 0.001);
+                new[] { Rh74782.MakeBox(-1, 2, -1, 2, -1, 2) }, Rh74782.Tol);
             log.Check("one result", whole.Results.Length == 1,
                 $"got {whole.Results.Length}");
             if (whole.Results.Length == 1)
@@ -198,7 +198,7 @@ namespace Commands.Commands.Developer.Bill
             // Intersection here takes three flags after the tolerance. The last one is the same
             // position that selects the tolerance retry in the Difference calls further down.
             var partial = BrepBoolean.Intersection(
-                new[] { nearA, farA }, new[] { cutter }, 0.001, false, false, true);
+                new[] { nearA, farA }, new[] { cutter }, Rh74782.Tol, false, false, true);
 
             log.Check("only the intersecting input yields a result", partial.Results.Length == 1,
                 $"got {partial.Results.Length}: {Rh74782.ShowOutcomes(partial.Results)}");
@@ -229,7 +229,7 @@ namespace Commands.Commands.Developer.Bill
                     Rh74782.MakeBox(0, 1, 0, 1, 0, 1),
                     Rh74782.MakeBox(0.5, 1.5, 0, 1, 0, 1)
                 },
-                0.001, false, false, true);
+                Rh74782.Tol, false, false, true);
 
             log.Check("one result", merged.Results.Length == 1,
                 $"got {merged.Results.Length}");
@@ -256,7 +256,7 @@ namespace Commands.Commands.Developer.Bill
                     Rh74782.MakeBox(0, 1, 0, 1, 0, 1),
                     Rh74782.MakeBox(5, 6, 5, 6, 0, 1)
                 },
-                0.001, false, false, true);
+                Rh74782.Tol, false, false, true);
 
             log.Check("two results", separate.Results.Length == 2,
                 $"got {separate.Results.Length}");
@@ -274,7 +274,7 @@ namespace Commands.Commands.Developer.Bill
             RhinoApp.WriteLine("Union, one box swallowed by another");
             var outer = Rh74782.MakeBox(0, 2, 0, 2, 0, 2);
             var inner = Rh74782.MakeBox(0.5, 1.5, 0.5, 1.5, 0.5, 1.5);
-            var absorbed = BrepBoolean.Union(new[] { outer, inner }, 0.001, false, false, true);
+            var absorbed = BrepBoolean.Union(new[] { outer, inner }, Rh74782.Tol, false, false, true);
 
             log.Check("one result", absorbed.Results.Length == 1,
                 $"got {absorbed.Results.Length}: {Rh74782.ShowOutcomes(absorbed.Results)}");
@@ -307,7 +307,7 @@ namespace Commands.Commands.Developer.Bill
                     Rh74782.MakeBox(0, 1, 0, 1, 0, 1),
                     Rh74782.MakeBox(0.5, 1.5, 0, 1, 0, 1)
                 },
-                0.001, false, out indexMap);
+                Rh74782.Tol, false, out indexMap);
             log.Check("one result", merged != null && merged.Length == 1,
                 merged == null ? "null" : $"got {merged.Length}");
             if (merged != null && merged.Length == 1)
@@ -333,7 +333,7 @@ namespace Commands.Commands.Developer.Bill
                     Rh74782.MakeBox(0, 1, 0, 1, 0, 1),
                     Rh74782.MakeBox(5, 6, 5, 6, 0, 1)
                 },
-                0.001, false, out indexMap);
+                Rh74782.Tol, false, out indexMap);
             log.Check("two results", separate != null && separate.Length == 2,
                 separate == null ? "null" : $"got {separate.Length}");
             if (separate != null && separate.Length == 2)
@@ -359,7 +359,7 @@ namespace Commands.Commands.Developer.Bill
                     Rh74782.MakeBox(0, 2, 0, 2, 0, 2),
                     Rh74782.MakeBox(0.5, 1.5, 0.5, 1.5, 0.5, 1.5)
                 },
-                0.001, false, out indexMap);
+                Rh74782.Tol, false, out indexMap);
             log.Check("one result", absorbed != null && absorbed.Length == 1,
                 absorbed == null ? "null" : $"got {absorbed.Length}");
             if (indexMap != null && indexMap.Length == 1)
@@ -385,7 +385,7 @@ namespace Commands.Commands.Developer.Bill
             // topology, before the Brep is used in a boolean.
             twoShells.SetTolerancesBoxesAndFlags(true, true, true, true, true, true, true, true);
             Brep[] grown = Brep.CreateBooleanUnionWithIndexMap(
-                new[] { twoShells }, 0.001, false, out indexMap);
+                new[] { twoShells }, Rh74782.Tol, false, out indexMap);
             log.Check("two results", grown != null && grown.Length == 2,
                 grown == null ? "null" : $"got {grown.Length}");
             if (indexMap != null && indexMap.Length == 2)
@@ -401,7 +401,7 @@ namespace Commands.Commands.Developer.Bill
                 // A null element must be rejected outright. Silently skipping it would shift the
                 // indices of every later input.
                 Brep.CreateBooleanUnionWithIndexMap(
-                    new[] { Rh74782.MakeBox(0, 1, 0, 1, 0, 1), null }, 0.001, false, out indexMap);
+                    new[] { Rh74782.MakeBox(0, 1, 0, 1, 0, 1), null }, Rh74782.Tol, false, out indexMap);
             }
             catch (ArgumentException) { rejected = true; }
             // Only ArgumentException and its subclasses are caught here, so any other exception
@@ -422,8 +422,8 @@ namespace Commands.Commands.Developer.Bill
 
             // The last argument toggles the tolerance retry. Only that argument differs between
             // these two calls.
-            var looser = BrepBoolean.Difference(sets, cutter, 0.001, true, true, true);
-            var strict = BrepBoolean.Difference(sets, cutter, 0.001, true, true, false);
+            var looser = BrepBoolean.Difference(sets, cutter, Rh74782.Tol, true, true, true);
+            var strict = BrepBoolean.Difference(sets, cutter, Rh74782.Tol, true, true, false);
 
             // With the retry turned off, the run must never report a raised tolerance, whatever
             // the geometry.
@@ -450,8 +450,8 @@ namespace Commands.Commands.Developer.Bill
 
             // The short overload takes a single Brep. It is compared with the explicit call that
             // wraps the same Brep in an array and passes true, true, true.
-            var viaShort = BrepBoolean.Difference(sets, cutter, 0.001);
-            var viaLong = BrepBoolean.Difference(new[] { sets }, cutter, 0.001, true, true, true);
+            var viaShort = BrepBoolean.Difference(sets, cutter, Rh74782.Tol);
+            var viaLong = BrepBoolean.Difference(new[] { sets }, cutter, Rh74782.Tol, true, true, true);
             log.Check("Difference overloads agree on count",
                 viaShort.Results.Length == viaLong.Results.Length,
                 $"short={viaShort.Results.Length} long={viaLong.Results.Length}");
@@ -460,10 +460,10 @@ namespace Commands.Commands.Developer.Bill
                 $"short={Rh74782.ShowOutcomes(viaShort.Results)} " +
                 $"long={Rh74782.ShowOutcomes(viaLong.Results)}");
 
-            var unionShort = BrepBoolean.Union(new[] { sets, cutter[0] }, 0.001);
+            var unionShort = BrepBoolean.Union(new[] { sets, cutter[0] }, Rh74782.Tol);
             // For Union the explicit call passes false for the retry, unlike the Difference and
             // Intersection comparisons, which pass true.
-            var unionLong = BrepBoolean.Union(new[] { sets, cutter[0] }, 0.001, true, true, false);
+            var unionLong = BrepBoolean.Union(new[] { sets, cutter[0] }, Rh74782.Tol, true, true, false);
             log.Check("Union overloads agree on count",
                 unionShort.Results.Length == unionLong.Results.Length,
                 $"short={unionShort.Results.Length} long={unionLong.Results.Length}");
@@ -475,8 +475,8 @@ namespace Commands.Commands.Developer.Bill
             log.Check("Union short overload declines the retry", !unionShort.RaisedTolerance,
                 unionShort.RaisedTolerance.ToString());
 
-            var interShort = BrepBoolean.Intersection(sets, cutter, 0.001);
-            var interLong = BrepBoolean.Intersection(new[] { sets }, cutter, 0.001, true, true, true);
+            var interShort = BrepBoolean.Intersection(sets, cutter, Rh74782.Tol);
+            var interLong = BrepBoolean.Intersection(new[] { sets }, cutter, Rh74782.Tol, true, true, true);
             log.Check("Intersection overloads agree on count",
                 interShort.Results.Length == interLong.Results.Length,
                 $"short={interShort.Results.Length} long={interLong.Results.Length}");
@@ -513,35 +513,35 @@ namespace Commands.Commands.Developer.Bill
 
             log.Check("null breps throws ArgumentNullException",
                 Throws<ArgumentNullException>(() =>
-                    BrepBoolean.Union((IEnumerable<Brep>)null, 0.001, true, true, true)));
+                    BrepBoolean.Union((IEnumerable<Brep>)null, Rh74782.Tol, true, true, true)));
             log.Check("null firstSet throws ArgumentNullException",
                 Throws<ArgumentNullException>(() =>
                     BrepBoolean.Difference((IEnumerable<Brep>)null,
-                        new[] { box }, 0.001, true, true, true)));
+                        new[] { box }, Rh74782.Tol, true, true, true)));
             log.Check("null secondSet throws ArgumentNullException",
                 Throws<ArgumentNullException>(() =>
                     BrepBoolean.Difference(new[] { box },
-                        (IEnumerable<Brep>)null, 0.001, true, true, true)));
+                        (IEnumerable<Brep>)null, Rh74782.Tol, true, true, true)));
 
             // This uses the single-Brep overload, so a null first argument is checked separately
             // from the collection overloads above.
             log.Check("null Brep throws ArgumentNullException",
                 Throws<ArgumentNullException>(() =>
-                    BrepBoolean.Difference((Brep)null, new[] { box }, 0.001)));
+                    BrepBoolean.Difference((Brep)null, new[] { box }, Rh74782.Tol)));
             // A null inside a non-null collection must raise plain ArgumentException. Through
             // Throws, an ArgumentNullException here would fail the check.
             log.Check("null element in breps throws ArgumentException",
                 Throws<ArgumentException>(() =>
                     BrepBoolean.Union(new[] { box, (Brep)null, box },
-                        0.001, true, true, true)));
+                        Rh74782.Tol, true, true, true)));
             log.Check("null element in firstSet throws ArgumentException",
                 Throws<ArgumentException>(() =>
                     BrepBoolean.Difference(new[] { box, (Brep)null },
-                        new[] { box }, 0.001, true, true, true)));
+                        new[] { box }, Rh74782.Tol, true, true, true)));
             log.Check("null element in secondSet throws ArgumentException",
                 Throws<ArgumentException>(() =>
                     BrepBoolean.Difference(new[] { box },
-                        new[] { box, (Brep)null }, 0.001, true, true, true)));
+                        new[] { box, (Brep)null }, Rh74782.Tol, true, true, true)));
 
             // three inputs far apart, so none of them intersect
             var disjoint = BrepBoolean.Union(
@@ -551,7 +551,7 @@ namespace Commands.Commands.Developer.Bill
                     Rh74782.MakeBox(20, 21, 0, 1, 0, 1),
                     Rh74782.MakeBox(40, 41, 0, 1, 0, 1)
                 },
-                0.001, false, false, true);
+                Rh74782.Tol, false, false, true);
             log.Check("three disjoint inputs keep indices 0,1,2",
                 disjoint.Results.SelectMany(r => r.FirstSetIndices)
                         .OrderBy(i => i).SequenceEqual(new[] { 0, 1, 2 }),
@@ -560,7 +560,7 @@ namespace Commands.Commands.Developer.Bill
             // A non-null EMPTY collection is not an error, and it must not be
             // reported as one.
             var noCutters = BrepBoolean.Difference(new[] { box }, new Brep[0],
-                0.001, true, true, true);
+                Rh74782.Tol, true, true, true);
             log.Check("no cutters is not an error", noCutters != null && noCutters.Results != null);
             log.Check("no cutters leaves the input Unchanged",
                 noCutters.Results.Length == 1 &&
@@ -568,7 +568,7 @@ namespace Commands.Commands.Developer.Bill
                 Rh74782.ShowOutcomes(noCutters.Results));
 
             // An empty input list gives an empty result list, not null and not an exception.
-            var emptyUnion = BrepBoolean.Union(new Brep[0], 0.001, true, true, true);
+            var emptyUnion = BrepBoolean.Union(new Brep[0], Rh74782.Tol, true, true, true);
             log.Check("empty union is not an error", emptyUnion != null && emptyUnion.Results != null);
             log.Check("empty union has no results", emptyUnion.Results.Length == 0,
                 $"got {emptyUnion.Results.Length}");
@@ -582,7 +582,7 @@ namespace Commands.Commands.Developer.Bill
             RhinoApp.WriteLine("General contract");
             var results = BrepBoolean.Difference(
                 Rh74782.MakeBox(0, 1, 0, 1, 0, 1),
-                new[] { Rh74782.MakeBox(0.5, 1.5, 0, 1, 0, 1) }, 0.001);
+                new[] { Rh74782.MakeBox(0.5, 1.5, 0, 1, 0, 1) }, Rh74782.Tol);
             // The checks below all inspect Results[0]. If the count is wrong, one failed check is
             // logged and the rest are skipped, so the indexing never throws.
             if (results.Results.Length != 1)
