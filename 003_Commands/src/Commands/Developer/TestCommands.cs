@@ -99,7 +99,7 @@ namespace Commands.Commands.Developer
 
       // This button is labelled Reset. Zeroing both sliders gives MapScale 1 on both axes while
       // the controls stay on screen.
-      var _closeButton = new UserInterfaceButton()
+      var _resetButton = new UserInterfaceButton()
       {
         BoundToActiveView = true,
         Text = "Reset",
@@ -107,14 +107,14 @@ namespace Commands.Commands.Developer
         HorizontalAlignment = ControlHorizontalAlignment.Left,
         VerticalAlignment = ControlVerticalAlignment.Bottom,
       };
-      _closeButton.Click += (s, e) =>
+      _resetButton.Click += (s, e) =>
       {
         _horizontalSlider.Value = 0;
         _verticalSlider.Value = 0;
         SetSettings();
       };
 
-      var _resetButton = new UserInterfaceButton()
+      var _closeButton = new UserInterfaceButton()
       {
         BoundToActiveView = true,
         Text = "Close",
@@ -124,7 +124,7 @@ namespace Commands.Commands.Developer
       };
       // This button is labelled Close. It unhooks the view handler before removing the controls,
       // so a later mode change no longer stretches anything.
-      _resetButton.Click += (s, e) =>
+      _closeButton.Click += (s, e) =>
       {
         RhinoView.Modified -= OnViewModified;
         _doc.ViewUserInterface.RemoveByGroupId(Id);
@@ -193,8 +193,8 @@ namespace Commands.Commands.Developer
 
       doc.ViewUserInterface.Add(_horizontalSlider, Id);
       doc.ViewUserInterface.Add(_verticalSlider, Id);
-      doc.ViewUserInterface.Add(_closeButton, Id);
       doc.ViewUserInterface.Add(_resetButton, Id);
+      doc.ViewUserInterface.Add(_closeButton, Id);
       doc.ViewUserInterface.Add(btnSetStretchFactor, Id);
 
       // The handlers are hooked after Value has been set in the initialisers, so building the
