@@ -14,17 +14,16 @@ namespace Commands.Commands.Developer
         public override string EnglishName => "TestSelectiveClipping";
         protected override Result RunCommand(RhinoDoc doc, RunMode mode)
         {
-            // True means the objects are picked below, false means a layer is picked. The prompt
-            // labels are the other way round from these branches.
-            bool byLayer = true;
+            // True means the objects are picked below, false means a layer is picked.
+            bool byObject = true;
 
-            Result rc = RhinoGet.GetBool("Attachment Mode", false, "ByLayer", "ByObject", ref byLayer);
+            Result rc = RhinoGet.GetBool("Attachment Mode", false, "ByLayer", "ByObject", ref byObject);
             if (rc != Result.Success)
                 return rc;
 
             int layerIndex = doc.Layers.CurrentLayerIndex;
             ObjRef[] objRefs = null;
-            if ( byLayer )
+            if ( byObject )
             {
                 // Clipping planes are left out of the pick, so a plane cannot be set to clip
                 // itself.
@@ -68,7 +67,7 @@ namespace Commands.Commands.Developer
                 }
 
                 int index = go.OptionIndex();
-                if (byLayer)
+                if (byObject)
                 {
                     // Guards against an empty pick in object mode.
                     if (objRefs == null || objRefs.Length<1)
