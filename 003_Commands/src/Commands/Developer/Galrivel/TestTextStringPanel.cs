@@ -40,10 +40,9 @@ namespace Commands.Commands.Developer.Galrivel
       TextArea plain_text = new TextArea { ReadOnly = true, Size = new Eto.Drawing.Size(-1, 60) };
       plain_text.TextBinding.BindDataContext((TestTextStringVM m) => m.PlainText, DualBindingMode.OneWay);
 
-      // Despite the variable name, this button applies the raw text; the dialog has its own Close
-      // button.
-      Button close_button = new Button { Text = "Update" };
-      close_button.Click += Updatebutton_Click;
+      // This button applies the raw text; the dialog has its own Close button.
+      Button update_button = new Button { Text = "Update" };
+      update_button.Click += Updatebutton_Click;
 
       TableLayout layout = new TableLayout
       {
@@ -52,7 +51,7 @@ namespace Commands.Commands.Developer.Galrivel
       layout.Rows.Add(new TableRow(new TableCell(new Label { Text = "Type here and press Update to change text" })));
       // Only the input row scales with the dialog height; the output rows keep their set heights.
       layout.Rows.Add(new TableRow { Cells = { source }, ScaleHeight = true });
-      layout.Rows.Add(new TableRow { Cells = { close_button }, ScaleHeight = false });
+      layout.Rows.Add(new TableRow { Cells = { update_button }, ScaleHeight = false });
       layout.Rows.Add(new TableRow(new TableCell(new Label { Text = "Rtf text recomposed" })));
       layout.Rows.Add(new TableRow { Cells = { parsed }, ScaleHeight = false });
       layout.Rows.Add(new TableRow(new TableCell(new Label { Text = "User text" })));
