@@ -831,11 +831,11 @@ namespace Commands.UI.DocumentProperties
           {
             // The attributes are duplicated so the change goes through ModifyAttributes and is
             // recorded by the document, instead of altering the live attributes.
-            var old_attributes = obj.Attributes.Duplicate();
-            section_style = old_attributes.GetCustomSectionStyle();
+            var new_attributes = obj.Attributes.Duplicate();
+            section_style = new_attributes.GetCustomSectionStyle();
             section_style.HatchIndex = solid_pattern_index;
-            old_attributes.SetCustomSectionStyle(section_style);
-            Document.Objects.ModifyAttributes(obj.Id, old_attributes, true);
+            new_attributes.SetCustomSectionStyle(section_style);
+            Document.Objects.ModifyAttributes(obj.Id, new_attributes, true);
             count++;
           }
         }
