@@ -65,7 +65,7 @@ namespace Commands.UI.DocumentProperties
         this.ApplyTheme(() => BackgroundColor = ThemeSettings.Content.Background);
       }
 
-      var displayName = new Label { Text = Localization.LocalizeString("Model space segment scale", 3626) };
+      var scaleLabel = new Label { Text = Localization.LocalizeString("Model space segment scale", 3626) };
 
       var scaleStepper = new NumericStepper
       {
@@ -440,7 +440,7 @@ namespace Commands.UI.DocumentProperties
 
       tableLayout.Rows.Add(new TableRow(
         new TableCell(CreateIconButtonsStackLayout(), true),
-        new TableCell(displayName, false),
+        new TableCell(scaleLabel, false),
         new TableCell(scaleStepper, false)
         ));
 
