@@ -938,7 +938,7 @@ namespace Commands.Commands.TestCommands
           CurvatureAtEnd(segAbove, atEndAbove));
         var anyKink = tangentKink || curvatureKink;
 
-        double curvatureRatio = double.NaN;
+        double curvatureDifference = double.NaN;
         if (ckd.ComputeCurvatureRadiusRatio(
             CurvatureAtEnd(segBelow, atEndBelow),
             CurvatureAtEnd(segAbove, atEndAbove),
@@ -952,7 +952,7 @@ namespace Commands.Commands.TestCommands
             ratio = 0.0;
           // Shown as a difference, 0 when the curvatures match; NaN when no ratio could be
           // computed.
-          curvatureRatio = 1.0 - ratio;
+          curvatureDifference = 1.0 - ratio;
         }
 
         string gLabel;
@@ -978,7 +978,7 @@ namespace Commands.Commands.TestCommands
           "G0 {0:0.######}\nG1 {1:0.###}°\nG2 {2:0.###}",
           gap,
           tangentAngle,
-          curvatureRatio);
+          curvatureDifference);
 
         var dot = new ContinuityDot(
           _doc, joint, gLabel, expandedText, dotColor, _dotTextHeight, isDragActive);
