@@ -348,7 +348,7 @@ namespace Commands.UI
         }
       };
 
-      var content = new StackLayout
+      return new StackLayout
       {
         Spacing = 5,
         Items =
@@ -358,8 +358,6 @@ namespace Commands.UI
           layout
         }
       };
-
-      return content;
     }
 
     Control CreateDictionaryContent()
