@@ -1305,9 +1305,9 @@ internal class LinetypesViewModel : ViewModel
           {
             if (lti.ConvertRequired)
             {
-              var in_to_mm_unit_scale_parse = RhinoMath.UnitScale(UnitSystem.Inches, UnitSystem.Millimeters);
-              var mm_to_in_unit_scale_parse = $"{Localization.FormatNumber(d * in_to_mm_unit_scale_parse, UnitSystem.Inches, DistanceDisplayMode.Decimal, 2, false)}";
-              segments_string += $"{mm_to_in_unit_scale_parse}, ";
+              var in_to_mm_unit_scale = RhinoMath.UnitScale(UnitSystem.Inches, UnitSystem.Millimeters);
+              var in_to_mm_unit_scale_parse = $"{Localization.FormatNumber(d * in_to_mm_unit_scale, UnitSystem.Inches, DistanceDisplayMode.Decimal, 2, false)}";
+              segments_string += $"{in_to_mm_unit_scale_parse}, ";
               lti.IsMillimeter = useMm;
             }
             else
@@ -1321,9 +1321,9 @@ internal class LinetypesViewModel : ViewModel
           {
             // Millimetres to inches keeps 4 decimals so short dashes don't round to zero. For
             // example 25.4 mm becomes "1.0000", while 0.1 mm becomes "0.0039".
-            var mm_to_in_unit_scale_parse = RhinoMath.UnitScale(UnitSystem.Millimeters, UnitSystem.Inches);
-            var in_to_mm_unit_scale_parse = $"{Localization.FormatNumber(d * mm_to_in_unit_scale_parse, UnitSystem.Inches, DistanceDisplayMode.Decimal, 4, false)}";
-            segments_string += $"{in_to_mm_unit_scale_parse}, ";
+            var mm_to_in_unit_scale = RhinoMath.UnitScale(UnitSystem.Millimeters, UnitSystem.Inches);
+            var mm_to_in_unit_scale_parse = $"{Localization.FormatNumber(d * mm_to_in_unit_scale, UnitSystem.Inches, DistanceDisplayMode.Decimal, 4, false)}";
+            segments_string += $"{mm_to_in_unit_scale_parse}, ";
             lti.IsMillimeter = useMm;
             convert = true;
           }
