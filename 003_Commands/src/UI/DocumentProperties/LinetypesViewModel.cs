@@ -325,17 +325,17 @@ internal class LinetypesViewModel : ViewModel
     var double_parse = new List<double>();
     // The sign flips on every piece, parsed or not, so a dropped value still shifts the parity of
     // the following ones. Here unparsable pieces are skipped rather than stored as 0.
-    var invert_count = 1;
+    var sign = 1;
 
     foreach (var ss in string_segments)
     {
       double d;
       if (double.TryParse(ss, NumberStyles.Number, CultureInfo.InvariantCulture, out d))
       {
-        double_parse.Add(d * invert_count);
+        double_parse.Add(d * sign);
       }
 
-      invert_count = -invert_count;
+      sign = -sign;
     }
 
     // returns false if setting new pattern fails (when too many values or input value 0 or less)
