@@ -409,17 +409,17 @@ namespace Commands.UI
 
       // The drag payload carries only the format marker. The rows that move are read from the
       // grid's SelectedItems when the drop happens.
-      var dragItems = DragEffects.Move;
+      var dragEffects = DragEffects.Move;
 
       // Child items cannot be moved (don't allow DragEffects)
       if (nsGridItem.Parent is not null)
       {
-        dragItems = DragEffects.None;
+        dragEffects = DragEffects.None;
       }
 
       var dataObj = new DataObject();
       dataObj.SetString(GDragType, GDragType);
-      m_tree_grid_view.DoDragDrop(dataObj, dragItems);
+      m_tree_grid_view.DoDragDrop(dataObj, dragEffects);
 
       m_is_dragging = true;
       e.Handled = true;
