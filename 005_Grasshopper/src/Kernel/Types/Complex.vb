@@ -277,12 +277,12 @@ Namespace Grasshopper.Kernel.Types
       End If
 
       Dim cosre As Double = Math.Cos(m_real)
-      Dim sinre As Double = Math.Sinh(m_imag)
+      Dim sinhim As Double = Math.Sinh(m_imag)
       ' den is |cos z|² = cos²x + sinh²y, and the result is the conjugate of cos z divided by it.
       ' The same pattern, with |sin z|² or |cos z|², is used by Cosecant, Tan and CoTan.
-      Dim den As Double = cosre * cosre + sinre * sinre
+      Dim den As Double = cosre * cosre + sinhim * sinhim
 
-      Return New Complex(cosre * Math.Cosh(m_imag) / den, Math.Sin(m_real) * sinre / den)
+      Return New Complex(cosre * Math.Cosh(m_imag) / den, Math.Sin(m_real) * sinhim / den)
 
     End Function
 
