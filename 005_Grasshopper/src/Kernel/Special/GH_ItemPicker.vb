@@ -420,17 +420,17 @@ Namespace Grasshopper.Kernel.Special
       graphics.DrawEllipse(eyeShadow, eyeBounds)
       eyeShadow.Dispose()
 
-      Dim stemBrush As Pen = New Pen(Color.FromArgb(alpha, 50, 0, 0), 2)
+      Dim stemPen As Pen = New Pen(Color.FromArgb(alpha, 50, 0, 0), 2)
       Dim pointA, pointB, pointC, pointD As PointF
 
       pointA = New PointF(anchor.X + 9.5F, anchor.Y + 5.0F) : pointB = New PointF(anchor.X + 13.5F, anchor.Y + 1.0F)
       pointC = New PointF(anchor.X + 17.0F, anchor.Y - 2.0F) : pointD = New PointF(anchor.X + 17.0F, anchor.Y - 8.0F)
-      graphics.DrawBezier(stemBrush, pointA, pointB, pointC, pointD)
+      graphics.DrawBezier(stemPen, pointA, pointB, pointC, pointD)
 
       pointA = New PointF(anchor.X + 17.0F, anchor.Y - 8.0F) : pointB = New PointF(anchor.X + 19.0F, anchor.Y - 6.0F)
       pointC = New PointF(anchor.X + 20.0F, anchor.Y - 4.0F) : pointD = New PointF(anchor.X + 20.0F, anchor.Y - 0.0F)
-      graphics.DrawBezier(stemBrush, pointA, pointB, pointC, pointD)
-      stemBrush.Dispose()
+      graphics.DrawBezier(stemPen, pointA, pointB, pointC, pointD)
+      stemPen.Dispose()
 
       Dim eyeA As PointF = New PointF(eyeBounds.Left + 1, eyeBounds.Top + 1)
       Dim eyeB As PointF = New PointF(eyeBounds.Right - 1, eyeBounds.Bottom - 1)
