@@ -297,8 +297,8 @@ Namespace Grasshopper.Kernel.Special
     ''' </summary>
     Private Sub CreateInput(ByVal hook As GH_ClusterInputHook, ByVal sources As IEnumerable(Of IGH_Param))
       Dim ip As IGH_Param = Nothing
-      Dim SourceCount As Integer = hook.Recipients.Count
-      Select Case SourceCount
+      Dim recipientCount As Integer = hook.Recipients.Count
+      Select Case recipientCount
         Case 0
         Case 1
           ' With exactly one recipient, the outer param copies that recipient's type and names.
