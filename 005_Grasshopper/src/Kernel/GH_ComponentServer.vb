@@ -1661,16 +1661,13 @@ Public NotInheritable Class GH_ComponentServer
   ''' <param name="mechanishm"></param>
   ''' <returns></returns>
   Private Function LoadPluginAssembly(ByVal file As String, ByRef mechanishm As GH_LoadingMechanism) As Assembly
-    Dim asm As Assembly
-
     ' Unknown loads nothing.
     If (mechanishm = GH_LoadingMechanism.Unknown) Then Return Nothing
 
     If (mechanishm = GH_LoadingMechanism.COFF) Then
       Try
         Using fs As FileStream = IO.File.OpenRead(file)
-          asm = HostUtils.LoadAssemblyFromStream(fs)
-          Return asm
+          Return HostUtils.LoadAssemblyFromStream(fs)
         End Using
       Catch
       End Try
@@ -1680,8 +1677,7 @@ Public NotInheritable Class GH_ComponentServer
     ' library records how it was actually loaded.
     mechanishm = GH_LoadingMechanism.Direct
 
-    asm = HostUtils.LoadAssemblyFrom(file)
-    Return asm
+    Return HostUtils.LoadAssemblyFrom(file)
   End Function
 
   ''' <summary>
