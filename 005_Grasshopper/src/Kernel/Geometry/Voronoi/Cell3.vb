@@ -298,22 +298,22 @@ Public Class Cell3
       End If
 
       If tempDist(j) > 0 Then
-        positive = False
-      ElseIf tempDist(j) < 0 Then
         negative = False
+      ElseIf tempDist(j) < 0 Then
+        positive = False
       End If
     Next
     ' The last vertex repeats the first, so its distance is copied rather than measured.
     tempDist(facet.Count - 1) = tempDist(0)
 
-    ' positive stays True only when no vertex lies above the plane, so a facet fully on or behind
+    ' negative stays True only when no vertex lies above the plane, so a facet fully on or behind
     ' it is dropped, including one lying in the plane.
-    If positive Then
+    If negative Then
       Return Nothing
     End If
 
     ' No vertex lies below the plane, so the facet is kept whole and adds no cap edge.
-    If negative Then
+    If positive Then
       Return facet
     End If
 
