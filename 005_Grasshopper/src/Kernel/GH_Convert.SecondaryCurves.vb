@@ -284,9 +284,9 @@ Namespace Grasshopper.Kernel
                GH_TypeLib.id_rc_nurbssurface,
                GH_TypeLib.id_rc_revsurface,
                GH_TypeLib.id_rc_planesurface
-          Dim surf = SurfaceToCurve(CType(data, Surface))
-          If surf Is Nothing Then Exit Select
-          rc = surf
+          Dim crv = SurfaceToCurve(CType(data, Surface))
+          If crv Is Nothing Then Exit Select
+          rc = crv
           Return True
 
         Case GH_TypeLib.id_gh_surface
