@@ -99,9 +99,9 @@ Namespace Grasshopper.Kernel.Special
         ''' Outside all three areas the tooltip is left unset.
         ''' </summary>
         Public Overrides Sub SetupTooltip(canvasPoint As PointF, e As GUI.GH_TooltipDisplayEventArgs)
-            Dim contains = GH_Convert.ToPoint(canvasPoint)
+            Dim pt = GH_Convert.ToPoint(canvasPoint)
 
-            If Me.m_recordArea.Contains(contains) Then
+            If Me.m_recordArea.Contains(pt) Then
                 e.Title = "Data Recorder"
                 e.Text = "Toggle data recording behaviour."
                 If Me.Owner.RecordData Then
@@ -114,14 +114,14 @@ Namespace Grasshopper.Kernel.Special
                 Return
             End If
 
-            If Me.m_eraseArea.Contains(contains) Then
+            If Me.m_eraseArea.Contains(pt) Then
                 e.Title = "Data Recorder"
                 e.Text = "Destroy all recorded data."
                 e.Icon = m_iconClearActive
                 Return
             End If
 
-            If Me.m_nameArea.Contains(contains) Then
+            If Me.m_nameArea.Contains(pt) Then
                 MyBase.SetupTooltip(canvasPoint, e)
                 Return
             End If
@@ -134,11 +134,11 @@ Namespace Grasshopper.Kernel.Special
         Private m_mouseover As Integer = 0
 
         Public Overrides Function RespondToMouseMove(sender As GUI.Canvas.GH_Canvas, e As GUI.GH_CanvasMouseEvent) As GUI.Canvas.GH_ObjectResponse
-            Dim contains = GH_Convert.ToPoint(e.CanvasLocation)
+            Dim pt = GH_Convert.ToPoint(e.CanvasLocation)
             ' Hover tracking only happens with no button held; drags fall through to the base
             ' behaviour.
             If e.Button = 0 Then
-                If Me.m_recordArea.Contains(contains) Then
+                If Me.m_recordArea.Contains(pt) Then
                     ' Invalidate only when the hover state changes, to avoid a repaint on every
                     ' move.
                     If Me.m_mouseover <> 1 Then
@@ -150,7 +150,7 @@ Namespace Grasshopper.Kernel.Special
                     Return GUI.Canvas.GH_ObjectResponse.Capture
                 End If
 
-                If Me.m_eraseArea.Contains(contains) Then
+                If Me.m_eraseArea.Contains(pt) Then
                     If Me.m_mouseover <> 2 Then
                         Me.m_mouseover = 2
                         sender.Invalidate()
@@ -171,9 +171,9 @@ Namespace Grasshopper.Kernel.Special
 
         Public Overrides Function RespondToMouseDown(sender As GUI.Canvas.GH_Canvas, e As GUI.GH_CanvasMouseEvent) As GUI.Canvas.GH_ObjectResponse
             If e.Button = MouseButtons.Left Then
-                Dim contains = GH_Convert.ToPoint(e.CanvasLocation)
+                Dim pt = GH_Convert.ToPoint(e.CanvasLocation)
 
-                If Me.m_recordArea.Contains(contains) Then
+                If Me.m_recordArea.Contains(pt) Then
                     ' The undo action is built before the flag flips so it holds the old value.
                     If Me.Owner.RecordData Then
                         Me.Owner.RecordUndoEvent("Stop recording", New GH_DataRecorderRecordSettingUndoAction(Me.Owner))
@@ -187,7 +187,7 @@ Namespace Grasshopper.Kernel.Special
                 End If
 
                 ' Clearing records no undo event.
-                If Me.m_eraseArea.Contains(contains) Then
+                If Me.m_eraseArea.Contains(pt) Then
                     Me.Owner.DestroyRecordedData()
                     ' The new solution runs with the skip flag set, so the output comes out empty.
                     Me.Owner.ExpireSolution(True)
