@@ -370,12 +370,12 @@ Namespace Grasshopper.Kernel.Data
 
       For i As Integer = 1 To m_fragments.Count - 1
         ' Every fragment is evaluated, even when the running result is already settled.
-        Dim lhs As Boolean = m_fragments(i).Apply(number)
+        Dim rhs As Boolean = m_fragments(i).Apply(number)
         Select Case m_operators(i - 1)
           Case GH_RuleOperator.Conjunction
-            rc = rc And lhs
+            rc = rc And rhs
           Case GH_RuleOperator.Disjunction
-            rc = rc Or lhs
+            rc = rc Or rhs
         End Select
       Next
 
