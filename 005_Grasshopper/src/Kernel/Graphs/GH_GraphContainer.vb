@@ -295,18 +295,18 @@ Namespace Grasshopper.Kernel.Graphs
       ' Only t strictly inside (0, 1) draws, so guides never cover the frame. t is a horizontal
       ' fraction measured from the left.
       If (t <= 0.0R) OrElse (t >= 1.0R) Then Return
-      Dim y As Integer = Convert.ToInt32(rec.X + (t * rec.Width))
-      Dim guide_color As Pen = Render_GuidePen()
-      g.DrawLine(guide_color, y, rec.Bottom, y, rec.Top)
-      guide_color.Dispose()
+      Dim x As Integer = Convert.ToInt32(rec.X + (t * rec.Width))
+      Dim guide_pen As Pen = Render_GuidePen()
+      g.DrawLine(guide_pen, x, rec.Bottom, x, rec.Top)
+      guide_pen.Dispose()
     End Sub
     Public Shared Sub Render_HorizontalConstraint(ByVal g As Graphics, ByVal rec As RectangleF, ByVal t As Double)
       If (t <= 0.0R) OrElse (t >= 1.0R) Then Return
       ' t is measured from the bottom, matching unit-box y.
-      Dim x As Integer = Convert.ToInt32(rec.Bottom - (t * rec.Height))
-      Dim guide_color As Pen = Render_GuidePen()
-      g.DrawLine(guide_color, rec.Left, x, rec.Right, x)
-      guide_color.Dispose()
+      Dim y As Integer = Convert.ToInt32(rec.Bottom - (t * rec.Height))
+      Dim guide_pen As Pen = Render_GuidePen()
+      g.DrawLine(guide_pen, rec.Left, y, rec.Right, y)
+      guide_pen.Dispose()
     End Sub
 
     Public Function ToX(ByVal t_unit As Double) As Double
