@@ -48,28 +48,28 @@ Namespace Grasshopper.Kernel
 
       ' The depth checks above limit Depth to 1, 2 or 3 here, so one of the lists is always
       ' chosen.
-      Dim _Cluster As List(Of GH_MarkovPattern) = Nothing
+      Dim level As List(Of GH_MarkovPattern) = Nothing
       Select Case pattern.Depth
         Case 1
-          _Cluster = _Level1
+          level = _Level1
         Case 2
-          _Cluster = _Level2
+          level = _Level2
         Case 3
-          _Cluster = _Level3
+          level = _Level3
       End Select
 
-      For i As Integer = 0 To _Cluster.Count - 1
-        Dim pt As GH_MarkovPattern = _Cluster(i)
+      For i As Integer = 0 To level.Count - 1
+        Dim pt As GH_MarkovPattern = level(i)
         ' A matching pattern takes in the incoming outcomes instead of being added again, so each
         ' list holds one entry per key.
         If (pt.CompareTo(pattern) = 0) Then
           For Each outcome As GH_MarkovOutcome In pattern.Outcomes
-            _Cluster(i).AppendOutcome(outcome)
+            level(i).AppendOutcome(outcome)
           Next
           GoTo append_exit
         End If
       Next
-      _Cluster.Add(New GH_MarkovPattern(pattern))
+      level.Add(New GH_MarkovPattern(pattern))
 append_exit:
     End Sub
 
