@@ -82,7 +82,7 @@ Namespace Grasshopper.Kernel.Types
 
         Dim direction As Integer = -1
         Dim count As Integer
-        Dim transfom As Transform
+        Dim projection As Transform
         If start.IsPlanar() Then
           Dim tmp As Vector3d = start.PointAtStart - start.PointAt(vdom.Mid)
           ' Only the chord from the curve start to one interior point is checked against the start
@@ -108,13 +108,13 @@ foundDirection:
         Dim countC As Integer = If(direction = 0, nurbs.Points.CountV, nurbs.Points.CountU)
         ' Projecting along the cap-to-cap vector onto the start plane flattens a side wall into
         ' its trace on the cap, so each row must collapse to a single point.
-        transfom = Transform.ProjectAlong(startFace.Plane, startFace.Centroid - endFace.Centroid)
+        projection = Transform.ProjectAlong(startFace.Plane, startFace.Centroid - endFace.Centroid)
         For i As Integer = 0 To countC - 1
           Dim cp0 As ControlPoint = If(direction = 0, nurbs.Points.GetControlPoint(0, i), nurbs.Points.GetControlPoint(i, 0))
-          Dim p0 As Point3d = transfom * cp0.Location
+          Dim p0 As Point3d = projection * cp0.Location
           For j As Integer = 1 To count - 1
             Dim cp As ControlPoint = If(direction = 0, nurbs.Points.GetControlPoint(j, i), nurbs.Points.GetControlPoint(i, j))
-            Dim p As Point3d = transfom * cp.Location
+            Dim p As Point3d = projection * cp.Location
             If p.DistanceToSquared(p0) > RhinoMath.SqrtEpsilon Then
               Return False
             End If
