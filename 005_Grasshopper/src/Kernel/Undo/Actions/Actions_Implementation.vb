@@ -143,12 +143,12 @@ Namespace Grasshopper.Kernel.Undo.Actions
                 Throw New GH_UndoException("Object is not of type IGH_ActiveObject")
             End If
 
-            Dim preview_obj As IGH_ActiveObject = CType(obj, IGH_ActiveObject)
+            Dim active_obj As IGH_ActiveObject = CType(obj, IGH_ActiveObject)
 
-            Dim old_locked As Boolean = preview_obj.Locked
-            preview_obj.Locked = m_locked
+            Dim old_locked As Boolean = active_obj.Locked
+            active_obj.Locked = m_locked
 
-            preview_obj.Attributes.GetTopLevel.ExpireLayout()
+            active_obj.Attributes.GetTopLevel.ExpireLayout()
 
             m_locked = old_locked
         End Sub
@@ -395,10 +395,10 @@ Namespace Grasshopper.Kernel.Undo.Actions
         Protected Overrides Sub Object_Undo(ByVal doc As GH_Document, ByVal obj As IGH_DocumentObject)
 
             If TypeOf obj Is IGH_Param Then
-                Dim compo As IGH_Param = CType(obj, IGH_Param)
+                Dim par As IGH_Param = CType(obj, IGH_Param)
 
-                Dim old_display As GH_ParamWireDisplay = compo.WireDisplay
-                compo.WireDisplay = Me.m_display
+                Dim old_display As GH_ParamWireDisplay = par.WireDisplay
+                par.WireDisplay = Me.m_display
 
                 m_display = old_display
             End If
