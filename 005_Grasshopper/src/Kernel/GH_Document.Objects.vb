@@ -991,9 +991,9 @@ Namespace Grasshopper.Kernel
               weightTable(i) += GH_StringMatcher.ComputeWeight(candidatePanel.UserText, key, GH_MatchLevel.Exact, StringComparison.OrdinalIgnoreCase)
             End If
           Else
-            Dim candidatePreview As GH_ImageSampler = TryCast(m_objects(i), GH_ImageSampler)
-            If candidatePreview IsNot Nothing Then
-              Dim path = candidatePreview.ImageFilePath
+            Dim candidateSampler As GH_ImageSampler = TryCast(m_objects(i), GH_ImageSampler)
+            If candidateSampler IsNot Nothing Then
+              Dim path = candidateSampler.ImageFilePath
               If Not String.IsNullOrEmpty(path) Then
                 weightTable(i) += GH_StringMatcher.ComputeWeight(System.IO.Path.GetFileName(path), key, StringComparison.OrdinalIgnoreCase)
               End If
