@@ -838,9 +838,9 @@ Namespace Grasshopper.Kernel
                     ' the owner's collect and compute steps, and the output takes the phase that run
                     ' ends in, so a later recipient finds a cycle here only while the owner is still
                     ' collecting. A disabled owner computes nothing: the output is done, empty.
-                    Dim attr As IGH_DocumentObject = MyBase.m_Attributes.GetTopLevel.DocObject
-                    If TypeOf attr Is IGH_ActiveObject Then
-                        Dim aO As IGH_ActiveObject = attr
+                    Dim docObj As IGH_DocumentObject = MyBase.m_Attributes.GetTopLevel.DocObject
+                    If TypeOf docObj Is IGH_ActiveObject Then
+                        Dim aO As IGH_ActiveObject = docObj
                         If aO.Locked Then
                             Phase = GH_SolutionPhase.Computed
                         Else
