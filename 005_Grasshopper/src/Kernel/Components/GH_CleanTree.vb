@@ -46,8 +46,8 @@ Namespace Grasshopper.Kernel.Components
       If Params.Input(1).VolatileDataCount > 1 Then AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "This component only accepts a single input boolean.")
 
       ' When X is true, invalid items are removed as well. Nulls are removed whatever X is.
-      Dim keepinvalid As Boolean = False
-      If Not DA.GetData(1, keepinvalid) Then Return
+      Dim removeInvalid As Boolean = False
+      If Not DA.GetData(1, removeInvalid) Then Return
 
       ' Output is written straight into VolatileData rather than through SetData, so the solver's
       ' gap filling is switched off.
@@ -66,7 +66,7 @@ Namespace Grasshopper.Kernel.Components
         For i As Integer = branch.Count - 1 To 0 Step -1
           If branch(i) Is Nothing Then
             branch.RemoveAt(i)
-          ElseIf keepinvalid AndAlso Not branch(i).IsValid Then
+          ElseIf removeInvalid AndAlso Not branch(i).IsValid Then
             branch.RemoveAt(i)
           End If
         Next
