@@ -261,13 +261,13 @@ Namespace Grasshopper.Kernel.Special
       If bott <> rec.Bottom Then path.AddLine(rec.Right, bott, rec.Right, rec.Bottom)
 
       path.CloseFigure()
-      Dim gray As New SolidBrush(Owner.GraphColour)
-      canvas.Graphics.FillPath(gray, path)
+      Dim graphBrush As New SolidBrush(Owner.GraphColour)
+      canvas.Graphics.FillPath(graphBrush, path)
       ' Pens.Black is a shared stock pen and must not be disposed.
       canvas.Graphics.DrawPath(Pens.Black, path)
 
       path.Dispose()
-      gray.Dispose()
+      graphBrush.Dispose()
 
       'Render the bar count.
       If reg_fade > 5 Then
