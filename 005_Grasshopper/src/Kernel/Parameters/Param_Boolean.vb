@@ -173,19 +173,19 @@ Namespace Grasshopper.Kernel.Parameters
     End Sub
 
     Protected Overrides Function Menu_CustomSingleValueItem() As System.Windows.Forms.ToolStripMenuItem
-      Dim numeric_Item As New ToolStripMenuItem(String.Format("Set {0}", TypeName))
+      Dim menuItem As New ToolStripMenuItem(String.Format("Set {0}", TypeName))
       ' With exactly one persistent value the matching entry is checked; otherwise neither entry
       ' is checked.
       If (PersistentDataCount = 1) Then
 
-        GH_DocumentObject.Menu_AppendItem(numeric_Item.DropDown, "False", AddressOf Me.Menu_SingleBooleanValueMouseClick, True, Not PersistentData(0).Value)
-        GH_DocumentObject.Menu_AppendItem(numeric_Item.DropDown, "True", AddressOf Me.Menu_SingleBooleanValueMouseClick, True, PersistentData(0).Value)
+        GH_DocumentObject.Menu_AppendItem(menuItem.DropDown, "False", AddressOf Me.Menu_SingleBooleanValueMouseClick, True, Not PersistentData(0).Value)
+        GH_DocumentObject.Menu_AppendItem(menuItem.DropDown, "True", AddressOf Me.Menu_SingleBooleanValueMouseClick, True, PersistentData(0).Value)
       Else
-        GH_DocumentObject.Menu_AppendItem(numeric_Item.DropDown, "False", AddressOf Me.Menu_SingleBooleanValueMouseClick, True, False)
-        GH_DocumentObject.Menu_AppendItem(numeric_Item.DropDown, "True", AddressOf Me.Menu_SingleBooleanValueMouseClick, True, False)
+        GH_DocumentObject.Menu_AppendItem(menuItem.DropDown, "False", AddressOf Me.Menu_SingleBooleanValueMouseClick, True, False)
+        GH_DocumentObject.Menu_AppendItem(menuItem.DropDown, "True", AddressOf Me.Menu_SingleBooleanValueMouseClick, True, False)
       End If
 
-      Return numeric_Item
+      Return menuItem
     End Function
     Protected Sub Menu_SingleBooleanValueMouseClick(ByVal sender As Object, ByVal e As EventArgs)
       Dim item As ToolStripMenuItem = CType(sender, ToolStripMenuItem)
