@@ -1611,12 +1611,12 @@ TOKENIZE:
             Q.m_lexstate = 1
             Q.m_index -= 1
           Case 6 ' Punctuation
-            Dim str As New GH_ParserSymbol()
+            Dim punct As New GH_ParserSymbol()
             ' This state is entered from state 1, where m_start equals m_index, so the token is
             ' the single current character.
-            str.m_token = Expression.Substring(Q.m_start, Q.m_index - Q.m_start + 1)
-            str.m_class = GH_ParserTokenClass.Punctuation
-            Symbols.Enqueue(str)
+            punct.m_token = Expression.Substring(Q.m_start, Q.m_index - Q.m_start + 1)
+            punct.m_class = GH_ParserTokenClass.Punctuation
+            Symbols.Enqueue(punct)
 
             Q.m_lexstate = 1
           Case 7 ' Operator
