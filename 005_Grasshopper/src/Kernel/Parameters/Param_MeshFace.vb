@@ -84,10 +84,10 @@ Namespace Grasshopper.Kernel.Parameters
         If face IsNot Nothing Then sDefault = face.ToString()
       End If
 
-      Dim setGuid As ToolStripMenuItem = New ToolStripMenuItem("Set Mesh face")
-      Menu_AppendTextItem(setGuid.DropDown, sDefault, AddressOf Menu_SingleMeshFaceValueKeyDown, AddressOf Menu_SingleMeshFaceValueTextChanged, True, 200, True)
+      Dim setFace As ToolStripMenuItem = New ToolStripMenuItem("Set Mesh face")
+      Menu_AppendTextItem(setFace.DropDown, sDefault, AddressOf Menu_SingleMeshFaceValueKeyDown, AddressOf Menu_SingleMeshFaceValueTextChanged, True, 200, True)
 
-      Return setGuid
+      Return setFace
     End Function
 
     Protected Sub Menu_SingleMeshFaceValueTextChanged(ByVal sender As GH_MenuTextBox, ByVal text As String)
