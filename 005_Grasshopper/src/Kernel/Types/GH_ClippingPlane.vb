@@ -622,11 +622,11 @@ Namespace Grasshopper.Kernel.Types
 
       ' The line runs across the first domain at the middle of the second, whatever the variable
       ' names say.
-      Dim ps_height_i As Rhino.Geometry.Interval = ps.Domain(0)
-      Dim ps_width_i As Rhino.Geometry.Interval = ps.Domain(1)
-      Dim minW As Double = ps_height_i.Min
-      Dim maxW As Double = ps_height_i.Max
-      Dim midH As Double = ps_width_i.Mid
+      Dim ps_width_i As Rhino.Geometry.Interval = ps.Domain(0)
+      Dim ps_height_i As Rhino.Geometry.Interval = ps.Domain(1)
+      Dim minW As Double = ps_width_i.Min
+      Dim maxW As Double = ps_width_i.Max
+      Dim midH As Double = ps_height_i.Mid
       Dim pt_start As Rhino.Geometry.Point3d = ps.PointAt(minW, midH)
       Dim pt_end As Rhino.Geometry.Point3d = ps.PointAt(maxW, midH)
       Dim crv_cp As Rhino.Geometry.Line = New Rhino.Geometry.Line(pt_start, pt_end)
