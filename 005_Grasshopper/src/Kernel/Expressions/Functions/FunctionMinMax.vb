@@ -26,17 +26,17 @@ Namespace Grasshopper.Kernel.Expressions.Functions
 
       ' The seed value is only read when its flag is set, so starting at MinValue lets the first
       ' input of that kind always replace it.
-      Dim mn_d As Double = Double.MinValue
-      Dim mn_i As Integer = Integer.MinValue
+      Dim mx_d As Double = Double.MinValue
+      Dim mx_i As Integer = Integer.MinValue
       Dim active_d As Boolean = False
       Dim active_i As Boolean = False
 
       For Each gz As GH_Variant In args
         If gz.Type = GH_VariantType.double Then
-          mn_d = Math.Max(mn_d, gz._Double)
+          mx_d = Math.Max(mx_d, gz._Double)
           active_d = True
         ElseIf gz.Type = GH_VariantType.int Then
-          mn_i = Math.Max(mn_i, gz._Int)
+          mx_i = Math.Max(mx_i, gz._Int)
           active_i = True
         Else
           Throw New GH_SolverException(String.Format("Function {0} only defined for numeric parameters", FriendlyName))
@@ -46,12 +46,12 @@ Namespace Grasshopper.Kernel.Expressions.Functions
       ' With mixed kinds the integer wins only when strictly larger, so ties go to the double:
       ' Max(3, 2.5) gives integer 3, Max(3, 3.0) gives double 3.0.
       If active_i And active_d Then
-        If mn_i > mn_d Then Return New GH_Variant(mn_i)
-        Return New GH_Variant(mn_d)
+        If mx_i > mx_d Then Return New GH_Variant(mx_i)
+        Return New GH_Variant(mx_d)
       ElseIf active_i Then
-        Return New GH_Variant(mn_i)
+        Return New GH_Variant(mx_i)
       ElseIf active_d Then
-        Return New GH_Variant(mn_d)
+        Return New GH_Variant(mx_d)
       Else
         Return Nothing
       End If
@@ -77,17 +77,17 @@ Namespace Grasshopper.Kernel.Expressions.Functions
 
       If args.Count = 0 Then Throw New GH_SolverException(String.Format("Function {0} requires at least one parameter", FriendlyName))
 
-      Dim mx_d As Double = Double.MaxValue
-      Dim mx_i As Integer = Integer.MaxValue
+      Dim mn_d As Double = Double.MaxValue
+      Dim mn_i As Integer = Integer.MaxValue
       Dim active_d As Boolean = False
       Dim active_i As Boolean = False
 
       For Each gz As GH_Variant In args
         If gz.Type = GH_VariantType.double Then
-          mx_d = Math.Min(mx_d, gz._Double)
+          mn_d = Math.Min(mn_d, gz._Double)
           active_d = True
         ElseIf gz.Type = GH_VariantType.int Then
-          mx_i = Math.Min(mx_i, gz._Int)
+          mn_i = Math.Min(mn_i, gz._Int)
           active_i = True
         Else
           Throw New GH_SolverException(String.Format("Function {0} only defined for numeric parameters", FriendlyName))
@@ -97,12 +97,12 @@ Namespace Grasshopper.Kernel.Expressions.Functions
       ' As in Max, ties go to the double: Min(2, 2.0) gives double 2.0, Min(1, 2.5) gives integer
       ' 1.
       If active_i And active_d Then
-        If mx_i < mx_d Then Return New GH_Variant(mx_i)
-        Return New GH_Variant(mx_d)
+        If mn_i < mn_d Then Return New GH_Variant(mn_i)
+        Return New GH_Variant(mn_d)
       ElseIf active_i Then
-        Return New GH_Variant(mx_i)
+        Return New GH_Variant(mn_i)
       ElseIf active_d Then
-        Return New GH_Variant(mx_d)
+        Return New GH_Variant(mn_d)
       Else
         Return Nothing
       End If
