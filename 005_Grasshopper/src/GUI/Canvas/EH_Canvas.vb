@@ -262,8 +262,7 @@ Namespace Grasshopper.GUI.Canvas
         End Sub
 
         Public Sub Regen()
-            'This is the Dirty Flag
-            Static bDirty As Boolean = True
+            Static bDisplayObjects As Boolean = True
 
             Try
 
@@ -275,7 +274,7 @@ Namespace Grasshopper.GUI.Canvas
                 If Not Regen_DrawBackGround() Then Return
                 ' The flag starts True and is only ever cleared by the exception handler below, so
                 ' this branch runs until the first drawing failure.
-                If bDirty Then
+                If bDisplayObjects Then
                     If Not Regen_DrawMiddleGround() Then Return
                     If Not Regen_DrawWidgets() Then Return
                 Else
@@ -284,7 +283,7 @@ Namespace Grasshopper.GUI.Canvas
                 If Not Regen_Finalize() Then Return
 
             Catch ex As Exception
-                ' bDirty is a Static local, so it keeps its value between calls on this canvas.
+                ' bDisplayObjects is a Static local, so it keeps its value between calls on this canvas.
                 ' Once it is set to False here, every later Regen draws only the background and
                 ' the red invalid overlay. The middle ground and widgets stay hidden for the rest
                 ' of this canvas's life.
@@ -294,7 +293,7 @@ Namespace Grasshopper.GUI.Canvas
                                                         "different name and close Rhino." + ASSERT_Util.lf + _
                                               "We'd appreciate it if you send the file in question to support@software.example", _
                                               MsgBoxStyle.OkOnly, "Grasshopper display error")
-                bDirty = False
+                bDisplayObjects = False
             End Try
         End Sub
 
@@ -1488,13 +1487,13 @@ drag_behaviour:
         Private Sub GH_Canvas_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDoubleClick
             Try
                 Dim evT As New GH_CanvasMouseEvent(Me.Viewport, e)
-                Dim attr_handled As Boolean = False
+                Dim attr_found As Boolean = False
 
                 ' The hit test is taken before dispatch, so the search box opens only over empty
                 ' canvas, whatever the handlers do afterwards.
                 If (Document IsNot Nothing) Then
                     Dim attr As IGH_Attributes = Document.FindAttribute(evT.CanvasLocation, False)
-                    attr_handled = (attr IsNot Nothing)
+                    attr_found = (attr IsNot Nothing)
                     attr = Nothing
                 End If
 
@@ -1504,7 +1503,7 @@ drag_behaviour:
                 If (DoubleClick_InactiveWidget(evT)) Then Return
                 If (DoubleClick_InactiveObject(evT)) Then Return
 
-                If (Not attr_handled) Then ShowComponentSearchBox(PointToScreen(e.Location))
+                If (Not attr_found) Then ShowComponentSearchBox(PointToScreen(e.Location))
             Catch ex As Exception
                 ASSERT(New Guid("{6460CCC4-EF70-4d24-B969-57E6714B6C1C}"), "An error occured during GH_Canvas::MouseDoubleClick()." + ASSERT_Util.lf + ex.Message + ASSERT_Util.lf + ASSERT_Util.lf + "Please send a copy of the Grasshopper log to the developer:" + ASSERT_Util.lf + "support@software.example")
             End Try
