@@ -1101,27 +1101,27 @@ Public Class GH_Gradient
         If (rc.IsEmpty) Then Continue For
 
         If (m_linear) Then
-          Dim hb As New LinearGradientBrush(rc, m_grips(i + 0).ColourRight, _
+          Dim gb As New LinearGradientBrush(rc, m_grips(i + 0).ColourRight, _
                                                 m_grips(i + 1).ColourLeft, _
                                                 LinearGradientMode.Horizontal)
           ' TileFlipXY mirrors the brush outside its rectangle, so edge pixels pick up a mirrored
           ' colour rather than the colour from the opposite end.
-          hb.WrapMode = WrapMode.TileFlipXY
-          g.FillRectangle(hb, rc)
-          hb.Dispose()
+          gb.WrapMode = WrapMode.TileFlipXY
+          g.FillRectangle(gb, rc)
+          gb.Dispose()
         Else
           ' The brush rectangle is twice the block width and the bell peak sits at its middle,
           ' which is the block's right edge. Only the rising half of the bell is painted, so the
           ' colour eases from one grip to the next, much like the cosine blend in ColourAt.
           Dim rcx As RectangleF = rc
           rcx.Width *= 2.0F
-          Dim hb As New LinearGradientBrush(rcx, m_grips(i + 0).ColourRight, _
+          Dim gb As New LinearGradientBrush(rcx, m_grips(i + 0).ColourRight, _
                                                  m_grips(i + 1).ColourLeft, _
                                                  LinearGradientMode.Horizontal)
-          hb.WrapMode = WrapMode.TileFlipXY
-          hb.SetSigmaBellShape(0.5F)
-          g.FillRectangle(hb, rc)
-          hb.Dispose()
+          gb.WrapMode = WrapMode.TileFlipXY
+          gb.SetSigmaBellShape(0.5F)
+          g.FillRectangle(gb, rc)
+          gb.Dispose()
         End If
       Next
 
@@ -1171,10 +1171,10 @@ Public Class GH_Gradient
     ' Elements(0) is the horizontal scale of the Graphics transform. The two contrast lines are
     ' drawn only above 0.5, and their alpha is derived from that scale.
     If (g.Transform.Elements(0) > 0.5F) Then
-      Dim final_alpha = GH_GraphicsUtil.BlendInteger(0.5, 1.0, 0, 100, g.Transform.Elements(0))
+      Dim dark_alpha = GH_GraphicsUtil.BlendInteger(0.5, 1.0, 0, 100, g.Transform.Elements(0))
       Dim light_alpha = GH_GraphicsUtil.BlendInteger(0.5, 1.0, 0, 120, g.Transform.Elements(0))
 
-      Dim dark As New Pen(Color.FromArgb(final_alpha, Color.Black), 1.0F)
+      Dim dark As New Pen(Color.FromArgb(dark_alpha, Color.Black), 1.0F)
       Dim light As New Pen(Color.FromArgb(light_alpha, Color.White), 1.0F)
 
       g.DrawLine(dark, dest.Left + 1.0F, yc - 1, dest.Right - 1.0F, yc - 1)
