@@ -574,9 +574,8 @@ Namespace Grasshopper.GUI.Base
     Public Sub RenderSliceDropShadow(G As Graphics)
       G.SmoothingMode = SmoothingMode.HighQuality
 
-      ' lum is the slice's depth fraction, the same channel the constructor used to offset the
-      ' slice.
-      Dim lum As Double = If(m_space = GH_ColourSpace.HSV, m_color.X, m_color.Z)
+      ' The depth is the same channel the constructor used to offset the slice.
+      Dim depth As Double = If(m_space = GH_ColourSpace.HSV, m_color.X, m_color.Z)
       Dim shadowPath As New GraphicsPath()
       Dim p0 As New Point(Me.Slice.Left, Me.Slice.Bottom)
       Dim p1 As New Point(Me.Slice.Left + (Me.S2.X - Me.S3.X), Me.Slice.Bottom)
@@ -585,7 +584,7 @@ Namespace Grasshopper.GUI.Base
       ' Near the front, the line S0-S1 crosses the slice's bottom edge, so the triangle is cut
       ' back to that crossing and up to the hypotenuse p1-p2. If either intersection fails, the
       ' path stays empty and nothing is filled.
-      If (lum < 0.5) Then
+      If (depth < 0.5) Then
         Dim u As Double = Nothing
         Dim x0 As New Line2(Me.Slice.Left, Me.Slice.Bottom, Me.Slice.Right, Me.Slice.Bottom)
         Dim x1 As New Line2(Me.S0.X, Me.S0.Y, Me.S1.X, Me.S1.Y)
@@ -708,10 +707,10 @@ Namespace Grasshopper.GUI.Base
     Public Function Blend(A As sd.Color, B As sd.Color, t As Double) As sd.Color
       Dim r As Double = A.R + (t * (Convert.ToInt32(B.R) - A.R))
       Dim g As Double = A.G + (t * (Convert.ToInt32(B.G) - A.G))
-      Dim u As Double = A.B + (t * (Convert.ToInt32(B.B) - A.B))
+      Dim bb As Double = A.B + (t * (Convert.ToInt32(B.B) - A.B))
 
       Dim aa As Double = A.A + (t * (Convert.ToInt32(B.A) - A.A))
-      Return sd.Color.FromArgb(Clip(aa), Clip(r), Clip(g), Clip(u))
+      Return sd.Color.FromArgb(Clip(aa), Clip(r), Clip(g), Clip(bb))
     End Function
     Public Function Average(A As sd.Color, B As sd.Color) As sd.Color
       Return Blend(A, B, 0.5)
@@ -720,10 +719,10 @@ Namespace Grasshopper.GUI.Base
       ' The Integer first operand keeps the four-channel sum, up to 1020, from overflowing a Byte.
       Dim r As Double = 0.25 * (Convert.ToInt32(A.R) + B.R + C.R + D.R)
       Dim g As Double = 0.25 * (Convert.ToInt32(A.G) + B.G + C.G + D.G)
-      Dim u As Double = 0.25 * (Convert.ToInt32(A.B) + B.B + C.B + D.B)
+      Dim bb As Double = 0.25 * (Convert.ToInt32(A.B) + B.B + C.B + D.B)
 
       Dim aa As Double = 0.25 * (Convert.ToInt32(A.A) + B.A + C.A + D.A)
-      Return sd.Color.FromArgb(Clip(aa), Clip(r), Clip(g), Clip(u))
+      Return sd.Color.FromArgb(Clip(aa), Clip(r), Clip(g), Clip(bb))
     End Function
 
   End Class
