@@ -186,12 +186,12 @@ Public Class GH_RibbonDropdown
         visible_proxies.Sort(New ProxyComparer)
 
         'nESTED list
-        Dim rows As Integer = CInt(Math.Ceiling(visible_proxies.Count / 15.0))
-        ' For up to 15 visible items, rows is 1 and cols comes out as 1. From 16 items on, cols is
-        ' 2 after the cap. For example, 20 items give rows 2, tcols 10 and cols 2. At least one
-        ' visible proxy is needed here, because rows is a divisor.
-        Dim tcols As Integer = CInt(Math.Floor(visible_proxies.Count / rows))
-        Dim cols As Integer = CInt(Math.Ceiling(visible_proxies.Count / tcols))
+        Dim tcols As Integer = CInt(Math.Ceiling(visible_proxies.Count / 15.0))
+        ' For up to 15 visible items, tcols is 1 and cols comes out as 1. From 16 items on, cols is
+        ' 2 after the cap. For example, 20 items give tcols 2, rows 10 and cols 2. At least one
+        ' visible proxy is needed here, because tcols is a divisor.
+        Dim rows As Integer = CInt(Math.Floor(visible_proxies.Count / tcols))
+        Dim cols As Integer = CInt(Math.Ceiling(visible_proxies.Count / rows))
         If cols > 2 Then cols = 2
 
         Dim column_width As Integer = Me.ColumnWidth(visible_proxies)
