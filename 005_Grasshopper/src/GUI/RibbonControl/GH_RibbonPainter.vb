@@ -24,14 +24,14 @@ Namespace Grasshopper.GUI.Ribbon
       Get
         ' One StringFormat is built on first use and shared by every caller, so changing it
         ' affects all text drawn with it.
-        Static br As StringFormat
-        If (br IsNot Nothing) Then Return br
+        Static fmt As StringFormat
+        If (fmt IsNot Nothing) Then Return fmt
 
-        br = New StringFormat(StringFormatFlags.NoWrap)
-        br.Alignment = StringAlignment.Center
-        br.LineAlignment = StringAlignment.Center
-        br.Trimming = StringTrimming.EllipsisCharacter
-        Return br
+        fmt = New StringFormat(StringFormatFlags.NoWrap)
+        fmt.Alignment = StringAlignment.Center
+        fmt.LineAlignment = StringAlignment.Center
+        fmt.Trimming = StringTrimming.EllipsisCharacter
+        Return fmt
       End Get
     End Property
 
