@@ -381,9 +381,9 @@ Namespace Grasshopper.GUI.MRU
           Return
         End If
 
-        Dim span As GH_FileEntry = FindEntryAt(e.Location)
-        If span IsNot Nothing Then
-          RaiseEvent FileSelected(Me, span.FilePath)
+        Dim entry As GH_FileEntry = FindEntryAt(e.Location)
+        If entry IsNot Nothing Then
+          RaiseEvent FileSelected(Me, entry.FilePath)
         End If
       End If
     End Sub
