@@ -31,49 +31,49 @@ Public Class GH_MRU_TimeLine
   Private Sub CreatePanels()
     m_span_panels.Clear()
     Dim last_panel As GH_MRU_SpanPanel = Nothing
-    Dim span_end As Date = Date.Today
-    Dim span_start As Date = Date.Now
+    Dim span_start As Date = Date.Today
+    Dim span_end As Date = Date.Now
 
     ' "Just now" covers the last hour and needs more than 3 hours since midnight. That guarantees
     ' Hour is at least 3, so Hour - 1 stays valid.
-    If ((span_start - span_end).TotalHours > 3) Then
-      span_end = New Date(span_start.Year, span_start.Month, span_start.Day, span_start.Hour - 1, span_start.Minute, 0)
-      AddPanel("Just now", span_end, span_start)
-      span_start = span_end
-      span_end = Date.Today
+    If ((span_end - span_start).TotalHours > 3) Then
+      span_start = New Date(span_end.Year, span_end.Month, span_end.Day, span_end.Hour - 1, span_end.Minute, 0)
+      AddPanel("Just now", span_start, span_end)
+      span_end = span_start
+      span_start = Date.Today
     End If
 
-    AddPanel("Today", span_end, span_start)
+    AddPanel("Today", span_start, span_end)
     ' The loop steps back a day at a time down to Monday. From a Thursday it adds Wednesday,
     ' Tuesday and Monday.
-    While span_end.DayOfWeek <> DayOfWeek.Monday
-      span_start = span_end
-      span_end = span_end - New TimeSpan(24, 0, 0)
-      AddPanel(String.Format("{0}", span_end.DayOfWeek), span_end, span_start)
+    While span_start.DayOfWeek <> DayOfWeek.Monday
+      span_end = span_start
+      span_start = span_start - New TimeSpan(24, 0, 0)
+      AddPanel(String.Format("{0}", span_start.DayOfWeek), span_start, span_end)
     End While
 
-    span_start = span_end
-    span_end = span_end - New TimeSpan(7, 0, 0, 0)
-    AddPanel("Last week", span_end, span_start)
+    span_end = span_start
+    span_start = span_start - New TimeSpan(7, 0, 0, 0)
+    AddPanel("Last week", span_start, span_end)
 
-    span_start = span_end
+    span_end = span_start
     ' If last week began on the 1st, this span is empty and AddPanel drops it.
-    span_end = New DateTime(span_end.Year, span_end.Month, 1)
-    AddPanel("This month", span_end, span_start)
+    span_start = New DateTime(span_start.Year, span_start.Month, 1)
+    AddPanel("This month", span_start, span_end)
 
     For i As Integer = 1 To 6
-      span_start = span_end
+      span_end = span_start
       ' January wraps back to December of the previous year.
-      If (span_end.Month <= 1) Then
-        span_end = New DateTime(span_end.Year - 1, 12, 1)
+      If (span_start.Month <= 1) Then
+        span_start = New DateTime(span_start.Year - 1, 12, 1)
       Else
-        span_end = New DateTime(span_end.Year, span_end.Month - 1, 1)
+        span_start = New DateTime(span_start.Year, span_start.Month - 1, 1)
       End If
-      AddPanel(span_end.ToString("MMMM"), span_end, span_start)
+      AddPanel(span_start.ToString("MMMM"), span_start, span_end)
     Next
 
     ' New Date() is DateTime.MinValue, so this panel catches everything older.
-    AddPanel("Time immemorial", New Date(), span_end)
+    AddPanel("Time immemorial", New Date(), span_start)
 
     Me.Controls.Clear()
     For Each pnl As GH_MRU_SpanPanel In m_span_panels
