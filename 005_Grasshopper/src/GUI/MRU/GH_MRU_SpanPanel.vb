@@ -122,16 +122,16 @@ Public Class GH_MRU_SpanPanel
 
     End If
 
-    Dim hb As New LinearGradientBrush(rec, Color.FromArgb(0, 0, 0, 0), Color.FromArgb(80, 0, 0, 0), LinearGradientMode.Horizontal)
+    Dim shadow_brush As New LinearGradientBrush(rec, Color.FromArgb(0, 0, 0, 0), Color.FromArgb(80, 0, 0, 0), LinearGradientMode.Horizontal)
     Dim bl As New Blend
     ' The shadow stays clear over the left half, reaches 20% at three quarters and is full at the
     ' right edge.
     bl.Factors = New Single() {0.0F, 0.0F, 0.0F, 0.2F, 1.0F}
     bl.Positions = New Single() {0.0F, 0.25F, 0.5F, 0.75F, 1.0F}
-    hb.Blend = bl
+    shadow_brush.Blend = bl
 
-    G.FillRectangle(hb, rec)
-    hb.Dispose()
+    G.FillRectangle(shadow_brush, rec)
+    shadow_brush.Dispose()
 
   End Sub
 
