@@ -107,18 +107,18 @@ Namespace Grasshopper.GUI.Script
     ''' <param name="readonly">True if initializing a block of code which shouldn't be editable</param>
     Public Overloads Sub Add(ByVal line As String, ByVal [readonly] As Boolean)
       ' Splits on Environment.NewLine only, so a lone line feed stays inside a line.
-      Dim asm As List(Of String) = GH_CodeBlocks.StringSplit(Environment.NewLine, line)
-      If asm Is Nothing Then
+      Dim parts As List(Of String) = GH_CodeBlocks.StringSplit(Environment.NewLine, line)
+      If parts Is Nothing Then
         MyBase.Add(New GH_CodeBlock(String.Empty, [readonly]))
         Return
       End If
 
       ' When there is one piece, the original string is kept whole, including any trailing line
       ' break that the split dropped.
-      If asm.Count < 2 Then
+      If parts.Count < 2 Then
         MyBase.Add(New GH_CodeBlock(line, [readonly]))
       Else
-        For Each s As String In asm
+        For Each s As String In parts
           MyBase.Add(New GH_CodeBlock(s, [readonly]))
         Next s
       End If
