@@ -3,7 +3,7 @@ Public Class GH_CanvasSettings_FrontEnd
 #Region " EVENT HANDLERS "
 
   '------------------------------------------------------------------------------------
-  Private Sub GH_RibbonSettingsFrontEnd_Load(sender As Object, e As EventArgs) _
+  Private Sub GH_CanvasSettings_FrontEnd_Load(sender As Object, e As EventArgs) _
                                  Handles MyBase.Load
     CanvasRadialMenuChanged()
     AddHandler CentralSettings.CanvasRadialMenuChanged, AddressOf CanvasRadialMenuChanged
