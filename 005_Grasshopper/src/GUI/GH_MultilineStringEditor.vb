@@ -359,18 +359,18 @@ Public Class GH_MultilineStringEditor
       End Try
 
     End Get
-    Set(ByVal bIndex As Integer)
+    Set(ByVal index As Integer)
 
       Try
         ' Out-of-range indices clear the selection to the start instead of throwing.
-        If (bIndex < 0) OrElse (bIndex >= m_values.Count) Then
+        If (index < 0) OrElse (index >= m_values.Count) Then
           txtLines.SelectionStart = 0 : txtLines.SelectionLength = 0 : Exit Property
         End If
 
-        Dim start_index As Integer = txtLines.GetFirstCharIndexFromLine(bIndex)
+        Dim start_index As Integer = txtLines.GetFirstCharIndexFromLine(index)
 
         txtLines.SelectionStart = Math.Max(start_index, 0)
-        txtLines.SelectionLength = txtLines.Lines(bIndex).Length
+        txtLines.SelectionLength = txtLines.Lines(index).Length
 
       Catch ex As Exception
         txtLines.SelectionStart = 0
@@ -392,11 +392,11 @@ Public Class GH_MultilineStringEditor
 
 #Region " List Tools "
 
-  Public Sub DeleteItem(ByVal bIndex As Integer)
-    If (bIndex < 0) Then Exit Sub
-    If (bIndex >= m_values.Count) Then Exit Sub
+  Public Sub DeleteItem(ByVal index As Integer)
+    If (index < 0) Then Exit Sub
+    If (index >= m_values.Count) Then Exit Sub
 
-    m_values.RemoveAt(bIndex)
+    m_values.RemoveAt(index)
 
     ' Replacing the text moves the view, so the scroll position is saved around the rebuild.
     ScrollState(GH_StateAction.Store)
@@ -409,13 +409,13 @@ Public Class GH_MultilineStringEditor
 
       ' The default value comes from the parameterless constructor of the target's runtime type.
       ' Any failure leaves the list unchanged.
-      Dim m_default As IGH_Goo = System.Activator.CreateInstance(m_type.GetType)
-      If (m_default Is Nothing) Then Exit Sub
+      Dim default_goo As IGH_Goo = System.Activator.CreateInstance(m_type.GetType)
+      If (default_goo Is Nothing) Then Exit Sub
 
-      Dim m_proxy As IGH_GooProxy = m_default.EmitProxy
-      If (m_proxy Is Nothing) Then Exit Sub
+      Dim proxy As IGH_GooProxy = default_goo.EmitProxy
+      If (proxy Is Nothing) Then Exit Sub
 
-      m_values.Add(m_proxy)
+      m_values.Add(proxy)
       ListToBox()
       If bSelect Then SelectedIndex = m_values.Count - 1
     Catch ex As Exception
