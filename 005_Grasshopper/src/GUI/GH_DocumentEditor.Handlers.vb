@@ -227,8 +227,8 @@ Namespace Grasshopper.GUI
 
         For Each tutorialFile As String In tutorialFiles
 
-          Dim tick As String = Path.GetFileNameWithoutExtension(tutorialFile)
-          Dim tsi As ToolStripMenuItem = New ToolStripMenuItem(tick)
+          Dim tutorialName As String = Path.GetFileNameWithoutExtension(tutorialFile)
+          Dim tsi As ToolStripMenuItem = New ToolStripMenuItem(tutorialName)
           ' The full path travels in the Tag, and the item shows only the file name without its
           ' extension.
           tsi.Tag = tutorialFile
