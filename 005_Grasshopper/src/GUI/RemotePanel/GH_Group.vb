@@ -481,21 +481,21 @@ Namespace Grasshopper.GUI.RemotePanel
       m_gui_box.RenderEngine.RenderOutlines(G, 1.0F, GH_Skin.palette_hidden_standard)
 
       Dim textBrush As SolidBrush
-      Dim barBrush As SolidBrush
+      Dim foldOutBrush As SolidBrush
       With m_gui_box
         Dim c As Color = Color.White
         ' Black text on bright colours (brightness above 0.5) and white text on dark ones keep the
         ' name readable.
         If Me.Colour.GetBrightness > 0.5 Then c = Color.Black
         textBrush = New SolidBrush(c)
-        barBrush = New SolidBrush(Color.White)
+        foldOutBrush = New SolidBrush(Color.White)
       End With
 
       ' When the group is collapsed or too short, the content, shadow and separators are skipped.
       ' The bar is still drawn.
       If o_area.Height > 0 Then
         G.RenderingOrigin = Me.Area.Location
-        G.FillRectangle(barBrush, o_area)
+        G.FillRectangle(foldOutBrush, o_area)
         ' Clipping keeps child rendering and the shadow inside the content rectangle.
         G.SetClip(o_area)
 
@@ -521,7 +521,7 @@ Namespace Grasshopper.GUI.RemotePanel
 
       textBrush.Dispose()
 
-      barBrush.Dispose()
+      foldOutBrush.Dispose()
 
     End Sub
 
