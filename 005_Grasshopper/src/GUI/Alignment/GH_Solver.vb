@@ -184,11 +184,11 @@ Namespace Grasshopper.GUI.Alignment
 
       Dim interp As Single
       Dim spare As Single
-      Dim m_h As Single = 0.0F
+      Dim sum_h As Single = 0.0F
       Dim inds As New List(Of EH_ValueIndex)
       For i As Integer = 0 To boxes.Count - 1
         Dim bc As RectangleF = boxes.Item(i)
-        m_h += bc.Height
+        sum_h += bc.Height
         ' Sorting by centre keeps the boxes stacked in their current visual order. Boxes with
         ' equal centres may end up in either order.
         inds.Add(New EH_ValueIndex(bc.Y + 0.5F * bc.Height, i))
@@ -198,20 +198,20 @@ Namespace Grasshopper.GUI.Alignment
       ' The gap can be negative when the boxes are taller than the region, which makes them
       ' overlap. For example, height 300 with boxes 50, 60, 70 gives a gap of 60 and tops at +0,
       ' +110, +230.
-      spare = (region.Height - m_h)
+      spare = (region.Height - sum_h)
       interp = spare / (boxes.Count - 1)
 
       Dim result As New List(Of RectangleF)(boxes.Count)
       ' The copy lets each placed box go back into its original slot.
       result.AddRange(boxes)
 
-      Dim x As Single = region.Top
+      Dim y As Single = region.Top
       For i As Integer = 0 To inds.Count - 1
         Dim ind As Integer = inds(i).index 'Index from sorted list
         Dim bc As RectangleF = boxes(ind) 'Actual element
-        bc.Y = x
+        bc.Y = y
         result(ind) = bc 'Put it back in the result list.
-        x += bc.Height + interp
+        y += bc.Height + interp
       Next
       Return (result)
     End Function
@@ -220,17 +220,17 @@ Namespace Grasshopper.GUI.Alignment
 
       Dim interp As Single
       Dim spare As Single
-      Dim m_w As Single = 0.0F
+      Dim sum_w As Single = 0.0F
       Dim inds As New List(Of EH_ValueIndex)
       For i As Integer = 0 To boxes.Count - 1
         Dim bc As RectangleF = boxes.Item(i)
-        m_w += bc.Width
+        sum_w += bc.Width
         inds.Add(New EH_ValueIndex(bc.X + 0.5F * bc.Width, i))
       Next
       ' Same scheme as Distribute_Vertical along X, ordered by horizontal centre.
       inds.Sort()
 
-      spare = (region.Width - m_w)
+      spare = (region.Width - sum_w)
       interp = spare / (boxes.Count - 1)
 
       Dim result As New List(Of RectangleF)(boxes.Count)
