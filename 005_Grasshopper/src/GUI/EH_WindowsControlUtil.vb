@@ -12,8 +12,8 @@ Public NotInheritable Class EH_WindowsControlUtil
     If iControl Is Nothing Then Exit Sub
     ' Found by reflection because UseCompatibleTextRendering is not declared on Control; controls
     ' without the setter are left unchanged, and only the first match is invoked.
-    Dim metods() As Reflection.MethodInfo = iControl.GetType().GetMethods()
-    For Each meth As System.Reflection.MethodInfo In metods
+    Dim methods() As Reflection.MethodInfo = iControl.GetType().GetMethods()
+    For Each meth As System.Reflection.MethodInfo In methods
       If meth.Name.Equals("set_UseCompatibleTextRendering", StringComparison.OrdinalIgnoreCase) Then
         meth.Invoke(iControl, Reflection.BindingFlags.SetProperty, Nothing, New Object() {False}, Nothing)
         Exit For
