@@ -322,7 +322,7 @@ Namespace Grasshopper.GUI.Canvas.Interaction
     ''' <summary>
     ''' Outline of a right-pointing arrow. The tip sits at (tipx, basey) and the head is 2*ArrowSize
     ''' long and 4*ArrowSize tall. The shaft is 2*ArrowSize thick and starts at basex, but at least
-    ''' 10 pixels behind the head. x0 to x3 hold Y values here. FillPath closes the open figure.
+    ''' 10 pixels behind the head. FillPath closes the open figure.
     ''' </summary>
     Private Function ArrowRight(ByVal basex As Integer, ByVal basey As Integer, ByVal tipx As Integer) As Drawing2D.GraphicsPath
 
@@ -331,19 +331,19 @@ Namespace Grasshopper.GUI.Canvas.Interaction
       Dim bx As Integer = Math.Min(basex, lx - 10)
       Dim ty As Integer = basey
 
-      Dim x0 As Integer = ty - ArrowSize * 2
-      Dim x1 As Integer = ty - ArrowSize
-      Dim x2 As Integer = ty + ArrowSize
-      Dim x3 As Integer = ty + ArrowSize * 2
+      Dim y0 As Integer = ty - ArrowSize * 2
+      Dim y1 As Integer = ty - ArrowSize
+      Dim y2 As Integer = ty + ArrowSize
+      Dim y3 As Integer = ty + ArrowSize * 2
 
       Dim arrow As New Drawing2D.GraphicsPath()
       arrow.AddLines(New Point() {New Point(tx, ty), _
-                                  New Point(lx, x3), _
-                                  New Point(lx, x2), _
-                                  New Point(bx, x2), _
-                                  New Point(bx, x1), _
-                                  New Point(lx, x1), _
-                                  New Point(lx, x0)})
+                                  New Point(lx, y3), _
+                                  New Point(lx, y2), _
+                                  New Point(bx, y2), _
+                                  New Point(bx, y1), _
+                                  New Point(lx, y1), _
+                                  New Point(lx, y0)})
       Return arrow
 
     End Function
@@ -358,19 +358,19 @@ Namespace Grasshopper.GUI.Canvas.Interaction
       Dim bx As Integer = Math.Max(basex, lx + 10)
       Dim ty As Integer = basey
 
-      Dim x0 As Integer = ty - ArrowSize * 2
-      Dim x1 As Integer = ty - ArrowSize
-      Dim x2 As Integer = ty + ArrowSize
-      Dim x3 As Integer = ty + ArrowSize * 2
+      Dim y0 As Integer = ty - ArrowSize * 2
+      Dim y1 As Integer = ty - ArrowSize
+      Dim y2 As Integer = ty + ArrowSize
+      Dim y3 As Integer = ty + ArrowSize * 2
 
       Dim arrow As New Drawing2D.GraphicsPath()
       arrow.AddLines(New Point() {New Point(tx, ty), _
-                                  New Point(lx, x3), _
-                                  New Point(lx, x2), _
-                                  New Point(bx, x2), _
-                                  New Point(bx, x1), _
-                                  New Point(lx, x1), _
-                                  New Point(lx, x0)})
+                                  New Point(lx, y3), _
+                                  New Point(lx, y2), _
+                                  New Point(bx, y2), _
+                                  New Point(bx, y1), _
+                                  New Point(lx, y1), _
+                                  New Point(lx, y0)})
       Return arrow
 
     End Function
