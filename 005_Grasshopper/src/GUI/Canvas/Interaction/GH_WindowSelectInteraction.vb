@@ -38,21 +38,21 @@ Public Class GH_WindowSelectInteraction
 #Region "Methods"
   Protected Sub UpdateExtentsStyle()
 
-    Dim newEntityType As SelectionType
+    Dim newSelType As SelectionType
     ' The modifier test is exact equality, so holding Shift and Control together falls back to
     ' Replace.
     If Control.ModifierKeys = Keys.Shift Then
-      newEntityType = SelectionType.AddTo
+      newSelType = SelectionType.AddTo
     ElseIf Control.ModifierKeys = Keys.Control Then
-      newEntityType = SelectionType.RemoveFrom
+      newSelType = SelectionType.RemoveFrom
     Else
-      newEntityType = SelectionType.Replace
+      newSelType = SelectionType.Replace
     End If
 
     ' m_NewCursor makes the first call attach a cursor even though the type starts as Replace.
     ' After that the cursor only changes when the type changes.
-    If newEntityType <> m_SelType Or m_NewCursor = False Then
-      m_SelType = newEntityType
+    If newSelType <> m_SelType Or m_NewCursor = False Then
+      m_SelType = newSelType
       m_NewCursor = True
       Select Case m_SelType
         Case SelectionType.Replace
