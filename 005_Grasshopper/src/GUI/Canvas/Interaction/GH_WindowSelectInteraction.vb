@@ -68,8 +68,7 @@ Public Class GH_WindowSelectInteraction
 
   Protected Function ToPoint(ByVal pt As PointF) As Point
     ' Convert.ToInt32 rounds halves to even. For example, 2.5 becomes 2 and 3.5 becomes 4.
-    Dim TempPoint As New Point(Convert.ToInt32(pt.X), Convert.ToInt32(pt.Y))
-    ToPoint = TempPoint
+    Return New Point(Convert.ToInt32(pt.X), Convert.ToInt32(pt.Y))
   End Function
 
   Public Overrides Function RespondToMouseMove(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
