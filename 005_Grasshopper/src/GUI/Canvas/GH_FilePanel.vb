@@ -366,9 +366,9 @@ Public Class GH_FilePanel
 
     ' A TargetDate of DateTime.MinValue hides the date line.
     If (TargetDate > DateTime.MinValue) AndAlso content_bounds.IntersectsWith(date_bounds) Then
-      Dim sharp As New SolidBrush(GH_GraphicsUtil.ForegroundColour(surface, 50))
-      graphics.DrawString(Me.DisplayDate, GH_FontServer.Large, sharp, date_bounds, GH_TextRenderingConstants.CenterCenter)
-      sharp.Dispose()
+      Dim faint As New SolidBrush(GH_GraphicsUtil.ForegroundColour(surface, 50))
+      graphics.DrawString(Me.DisplayDate, GH_FontServer.Large, faint, date_bounds, GH_TextRenderingConstants.CenterCenter)
+      faint.Dispose()
     End If
 
     graphics.ResetClip()
