@@ -96,17 +96,17 @@ Public Class EH_ProgressBar
         ' px.
         RF.Width = Convert.ToInt32(RF.Width * m_progress)
 
-        Dim bg As StringFormat = New StringFormat
-        bg.Alignment = StringAlignment.Near
-        bg.LineAlignment = StringAlignment.Center
-        bg.FormatFlags = StringFormatFlags.NoWrap
-        bg.Trimming = StringTrimming.EllipsisCharacter
+        Dim nearFormat As StringFormat = New StringFormat
+        nearFormat.Alignment = StringAlignment.Near
+        nearFormat.LineAlignment = StringAlignment.Center
+        nearFormat.FormatFlags = StringFormatFlags.NoWrap
+        nearFormat.Trimming = StringTrimming.EllipsisCharacter
 
-        Dim br As StringFormat = New StringFormat
-        br.Alignment = StringAlignment.Far
-        br.LineAlignment = StringAlignment.Center
-        br.FormatFlags = StringFormatFlags.NoWrap
-        br.Trimming = StringTrimming.EllipsisCharacter
+        Dim farFormat As StringFormat = New StringFormat
+        farFormat.Alignment = StringAlignment.Far
+        farFormat.LineAlignment = StringAlignment.Center
+        farFormat.FormatFlags = StringFormatFlags.NoWrap
+        farFormat.Trimming = StringTrimming.EllipsisCharacter
 
         Dim BL As SolidBrush = New SolidBrush(ForeColor)
         Dim BF As SolidBrush = New SolidBrush(SystemColors.HighlightText)
@@ -114,10 +114,10 @@ Public Class EH_ProgressBar
 
 
         If String.IsNullOrEmpty(Me.Text) = False Then
-            e.Graphics.DrawString(Me.Text, Font, BL, RT, bg)
+            e.Graphics.DrawString(Me.Text, Font, BL, RT, nearFormat)
         End If
-        If Me.m_bIncludePercentage = True Then e.Graphics.DrawString(String.Format("{0:0}%", Me.m_progress * 100.0), Font, BL, RT, br)
-        If Me.m_bIncludeSteps = True Then e.Graphics.DrawString(String.Format("{0} of {1}", Me.m_step, Me.m_steps), Font, BL, RT, br)
+        If Me.m_bIncludePercentage = True Then e.Graphics.DrawString(String.Format("{0:0}%", Me.m_progress * 100.0), Font, BL, RT, farFormat)
+        If Me.m_bIncludeSteps = True Then e.Graphics.DrawString(String.Format("{0} of {1}", Me.m_step, Me.m_steps), Font, BL, RT, farFormat)
 
         ' The text is drawn twice. The first pass uses ForeColor over the whole bar. The fill then
         ' covers the done part, and clipping to it redraws only that part in highlight-text
@@ -126,17 +126,17 @@ Public Class EH_ProgressBar
         e.Graphics.SetClip(RF)
 
         If String.IsNullOrEmpty(Me.Text) = False Then
-            e.Graphics.DrawString(Me.Text, Font, BF, RT, bg)
+            e.Graphics.DrawString(Me.Text, Font, BF, RT, nearFormat)
         End If
-        If Me.m_bIncludePercentage = True Then e.Graphics.DrawString(String.Format("{0:0}%", Me.m_progress * 100.0), Font, BF, RT, br)
-        If Me.m_bIncludeSteps = True Then e.Graphics.DrawString(String.Format("{0} of {1}", Me.m_step, Me.m_steps), Font, BF, RT, br)
+        If Me.m_bIncludePercentage = True Then e.Graphics.DrawString(String.Format("{0:0}%", Me.m_progress * 100.0), Font, BF, RT, farFormat)
+        If Me.m_bIncludeSteps = True Then e.Graphics.DrawString(String.Format("{0} of {1}", Me.m_step, Me.m_steps), Font, BF, RT, farFormat)
 
         ' The clip must be reset, or later drawing on this Graphics would stay limited to the
         ' filled part.
         e.Graphics.ResetClip()
 
-        bg.Dispose()
-        br.Dispose()
+        nearFormat.Dispose()
+        farFormat.Dispose()
         BL.Dispose()
         BF.Dispose()
         HL.Dispose()
