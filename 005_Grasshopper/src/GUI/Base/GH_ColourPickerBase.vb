@@ -275,7 +275,7 @@ Namespace Grasshopper.GUI.Base
 #Region "Display"
     Public Sub Render(ByVal G As Graphics)
       If m_bounds.Width < 8 OrElse m_bounds.Height < 8 Then Return
-      Dim mode As GraphicsState = G.Save()
+      Dim state As GraphicsState = G.Save()
       G.SmoothingMode = SmoothingMode.HighQuality
 
       RenderModeBox(G, SRCSpaceBox, m_colour, m_drag = 6)
@@ -297,7 +297,7 @@ Namespace Grasshopper.GUI.Base
       For i As Integer = 0 To ChannelCount - 1
         RenderChannel(G, i)
       Next
-      G.Restore(mode)
+      G.Restore(state)
     End Sub
     Private Shared Sub RenderModeBox(ByVal G As Graphics, ByVal box As Rectangle, ByVal fill As Color, ByVal active As Boolean)
       Using brush As New SolidBrush(fill)
