@@ -239,8 +239,8 @@ Namespace Grasshopper.GUI
 
     Private m_rGrip As New Rectangle()
     Private m_bDrag As Boolean = False
-    Private m_bDragStart As Point = Point.Empty
-    Private m_bDragValue As Double = Double.NaN
+    Private m_dragStart As Point = Point.Empty
+    Private m_dragValue As Double = Double.NaN
 
     Private Sub OnDrawGrip(ByVal e As System.Windows.Forms.PaintEventArgs)
       Dim brush_text As New SolidBrush(GripForeColor)
@@ -339,13 +339,13 @@ Namespace Grasshopper.GUI
             Refresh()
           End If
 
-          m_bDragStart = e.Location
-          m_bDragValue = Value
+          m_dragStart = e.Location
+          m_dragValue = Value
         Case Else
           ' Any other button cancels a drag.
           m_bDrag = False
-          m_bDragStart = Point.Empty
-          m_bDragValue = Double.NaN
+          m_dragStart = Point.Empty
+          m_dragValue = Double.NaN
       End Select
     End Sub
     Private Sub GH_Slider_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
@@ -364,8 +364,8 @@ Namespace Grasshopper.GUI
       Select Case e.Button
         Case Windows.Forms.MouseButtons.Left
           m_bDrag = False
-          m_bDragStart = Point.Empty
-          m_bDragValue = Double.NaN
+          m_dragStart = Point.Empty
+          m_dragValue = Double.NaN
 
           ' Raised on every left release, even without movement, as the closing non-intermediate
           ' change.
