@@ -240,42 +240,42 @@ Namespace Grasshopper.GUI.Base
     End Sub
     Private Sub TextOverridePanelMouseLeave(sender As Object, e As EventArgs)
       If _buttonHover <> -1 Then
-        Dim canvas = DirectCast(sender, GH_DoubleBufferedPanel)
+        Dim panel = DirectCast(sender, GH_DoubleBufferedPanel)
         _buttonHover = -1
-        canvas.Invalidate()
+        panel.Invalidate()
       End If
     End Sub
     Private Sub TextOverridePanelMouseMove(sender As Object, e As MouseEventArgs)
       ' Hover is tracked only while no mouse button is held.
       If e.Button <> MouseButtons.None Then Return
 
-      Dim canvas = DirectCast(sender, Control)
-      Dim b0 = PanelBox0(canvas.ClientRectangle)
-      Dim b1 = PanelBox1(canvas.ClientRectangle)
+      Dim panel = DirectCast(sender, Control)
+      Dim b0 = PanelBox0(panel.ClientRectangle)
+      Dim b1 = PanelBox1(panel.ClientRectangle)
 
       If b0.Contains(e.Location) Then
         If _buttonHover <> 0 Then
           _buttonHover = 0
-          canvas.Invalidate()
+          panel.Invalidate()
         End If
       ElseIf b1.Contains(e.Location) Then
         If _buttonHover <> 1 Then
           _buttonHover = 1
-          canvas.Invalidate()
+          panel.Invalidate()
         End If
       Else
         If _buttonHover <> -1 Then
           _buttonHover = -1
-          canvas.Invalidate()
+          panel.Invalidate()
         End If
       End If
     End Sub
     Private Sub TextOverridePanelPaint(sender As Object, e As PaintEventArgs)
-      Dim canvas = DirectCast(sender, Control)
-      Dim b0 = PanelBox0(canvas.ClientRectangle)
-      Dim b1 = PanelBox1(canvas.ClientRectangle)
+      Dim panel = DirectCast(sender, Control)
+      Dim b0 = PanelBox0(panel.ClientRectangle)
+      Dim b1 = PanelBox1(panel.ClientRectangle)
 
-      e.Graphics.Clear(canvas.BackColor)
+      e.Graphics.Clear(panel.BackColor)
       ' _buttonHover: -1 none, 0 the cancel box, 1 the accept box.
       Select Case _buttonHover
         Case 0
@@ -318,9 +318,9 @@ Namespace Grasshopper.GUI.Base
       ' A click can arrive after the box has already been closed.
       If Not Me.IsTextInput Then Return
 
-      Dim canvas = DirectCast(sender, Control)
-      Dim b0 = PanelBox0(canvas.ClientRectangle)
-      Dim b1 = PanelBox1(canvas.ClientRectangle)
+      Dim panel = DirectCast(sender, Control)
+      Dim b0 = PanelBox0(panel.ClientRectangle)
+      Dim b1 = PanelBox1(panel.ClientRectangle)
 
       If b0.Contains(e.Location) Then
         Dim e_key = New KeyEventArgs(Keys.Escape)
