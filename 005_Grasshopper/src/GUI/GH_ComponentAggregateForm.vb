@@ -94,14 +94,14 @@ Public Class GH_ComponentAggregateForm
             ' of 91.
             If (m_proxies.Count <= RowLength) Then Return 1 * TileSize + 1
             Dim count As Integer = m_proxies.Count
-            Dim height As Integer = 1
+            Dim rows As Integer = 1
 
             While (count > RowLength)
-                height += 1
+                rows += 1
                 count -= RowLength
             End While
 
-            Return height * TileSize + 1
+            Return rows * TileSize + 1
         End Get
     End Property
 
