@@ -680,26 +680,24 @@ namespace CurveComponents.Colours
             x = a / 500d + y;
             z = y - b / 200d;
 
-            // x3 holds the cube of y and y3 holds the cube of x. Each is assigned back to its own
-            // ordinate below: x3 goes to y and y3 goes to x.
-            double x3 = y * y * y;
-            double y3 = x * x * x;
+            double y3 = y * y * y;
+            double x3 = x * x * x;
             double z3 = z * z * z;
 
             // The threshold is tested on the cubed value. When the cube falls below it, the linear
             // segment of XyzToLab is inverted instead.
-            if (x3 > 0.008856)
+            if (y3 > 0.008856)
             {
-                y = x3;
+                y = y3;
             }
             else
             {
                 y = (y - 16d / 116d) / 7.787d;
             }
 
-            if (y3 > 0.008856)
+            if (x3 > 0.008856)
             {
-                x = y3;
+                x = x3;
             }
             else
             {
