@@ -272,12 +272,12 @@ Public Class GalapagosObjectAttributes
         ' These items are disabled when there is nothing to link. For example, Selected Sliders is
         ' greyed out when no slider is selected.
         item0 = GH_DocumentObject.Menu_AppendItem(ToolMenu, "All Sliders", AddressOf Menu_AllSliders, sliderCount > 0)
-        itemRemove = GH_DocumentObject.Menu_AppendItem(ToolMenu, "Selected Sliders", AddressOf Menu_SelectedSliders, sliderCountSelected > 0)
+        item1 = GH_DocumentObject.Menu_AppendItem(ToolMenu, "Selected Sliders", AddressOf Menu_SelectedSliders, sliderCountSelected > 0)
         item0.ToolTipText = "Create a link to all the Number Slider objects in the document"
-        itemRemove.ToolTipText = "Create a link to all the selected Number Slider objects in the document"
+        item1.ToolTipText = "Create a link to all the selected Number Slider objects in the document"
 
         GH_DocumentObject.Menu_AppendSeparator(ToolMenu)
-        item1 = GH_DocumentObject.Menu_AppendItem(ToolMenu, "Remove Slider")
+        itemRemove = GH_DocumentObject.Menu_AppendItem(ToolMenu, "Remove Slider")
 
         ' Inputs whose object cannot be found in the document get no menu entry, so the submenu
         ' may list fewer items than Inputs holds. Each entry's Tag carries the Guid used by the
@@ -286,7 +286,7 @@ Public Class GalapagosObjectAttributes
             Dim id As Guid = Owner.Inputs(i)
             Dim obj As IGH_DocumentObject = doc.FindObject(id, True)
             If (obj Is Nothing) Then Continue For
-            Dim mi As ToolStripMenuItem = GH_DocumentObject.Menu_AppendItem(item1.DropDown, obj.NickName, AddressOf Menu_RemoveSlider)
+            Dim mi As ToolStripMenuItem = GH_DocumentObject.Menu_AppendItem(itemRemove.DropDown, obj.NickName, AddressOf Menu_RemoveSlider)
             mi.Tag = id
             AddHandler mi.MouseEnter, AddressOf Menu_RemoveSliderMouseEnter
             AddHandler mi.MouseLeave, AddressOf Menu_RemoveSliderMouseLeave
