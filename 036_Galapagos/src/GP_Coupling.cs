@@ -293,11 +293,11 @@ namespace Galapagos.Solvers
             if (population.Count <= 2)
                 return CreateCouples_Isotropic(population, inbreeding, amount);
 
-            // calculate the inclusion amount - either the target size or the size of the smallest set
-            int incl = Convert.ToInt32(population.Count * (100 - this.InclusionFactor) * 0.01);
+            // calculate the exclusion amount - either the target size or the size of the smallest set
+            int excl = Convert.ToInt32(population.Count * (100 - this.InclusionFactor) * 0.01);
             // At least two genomes stay after trimming so FindMate still has a candidate to pair.
-            incl = Math.Min(incl, population.Count-2);
-            incl = Math.Max(incl, 0);
+            excl = Math.Min(excl, population.Count-2);
+            excl = Math.Max(excl, 0);
 
             // copy the original list - since we don't want to modify it, right?
             List<GP_Genome> copy = new List<GP_Genome>();
@@ -306,7 +306,7 @@ namespace Galapagos.Solvers
             // sort this list
             copy.Sort();
             // and remove the first n entries
-            copy.RemoveRange(0, incl);
+            copy.RemoveRange(0, excl);
 
             // now generate the actual couples
             List<GP_Couple> cpl = new List<GP_Couple>(amount);
