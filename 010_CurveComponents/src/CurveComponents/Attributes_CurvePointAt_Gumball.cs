@@ -34,8 +34,8 @@ namespace CurveComponents
         private readonly List<GumballObject> m_gumballs = new List<GumballObject>();
         private readonly List<GumballDisplayConduit> m_conduits = new List<GumballDisplayConduit>();
 
-        public Attributes_CurvePointAt_Gumball(Component_CurvePointAt param)
-          : base(param)
+        public Attributes_CurvePointAt_Gumball(Component_CurvePointAt owner)
+          : base(owner)
         {
             CentralSettings.PreviewGumballsChanged += PreviewGumballsChanged_Handler;
         }
@@ -194,13 +194,13 @@ namespace CurveComponents
 
         private class MouseHandler : MouseCallback
         {
-            private readonly Attributes_CurvePointAt_Gumball param;
+            private readonly Attributes_CurvePointAt_Gumball attributes;
             private int index = -1;
             private bool undo;
 
             public MouseHandler(Attributes_CurvePointAt_Gumball owner)
             {
-                param = owner;
+                attributes = owner;
                 index = -1;
             }
 
@@ -208,9 +208,9 @@ namespace CurveComponents
             {
                 get
                 {
-                    if ( param == null ) { return null; }
-                    if ( index < 0 || index >= param.m_curves.Count ) { return null; }
-                    return param.m_curves[index];
+                    if ( attributes == null ) { return null; }
+                    if ( index < 0 || index >= attributes.m_curves.Count ) { return null; }
+                    return attributes.m_curves[index];
                 }
             }
 
@@ -219,17 +219,17 @@ namespace CurveComponents
             {
                 // Resetting here means a click that misses every gumball leaves no drag active.
                 index = -1;
-                if ( param.m_conduits.Count == 0 ) { return; }
+                if ( attributes.m_conduits.Count == 0 ) { return; }
                 if ( e.MouseButton != MouseButton.Left ) { return; }
 
                 PickContext context = CreatePickContext(e.View.ActiveViewport, e.ViewportPoint);
 
-                foreach ( GumballDisplayConduit conduit in param.m_conduits )
+                foreach ( GumballDisplayConduit conduit in attributes.m_conduits )
                 {
                     if ( !conduit.PickGumball(context, null) ) { continue; }
 
                     // The conduit position doubles as the index into m_curves.
-                    index = param.m_conduits.IndexOf(conduit);
+                    index = attributes.m_conduits.IndexOf(conduit);
                     // The undo record is deferred to the first move, so a plain click adds no undo
                     // entry.
                     undo = true;
@@ -243,7 +243,7 @@ namespace CurveComponents
             /// <inheritdoc />
             protected override void OnMouseMove(MouseCallbackEventArgs e)
             {
-                if ( param.m_conduits.Count == 0 ) { return; }
+                if ( attributes.m_conduits.Count == 0 ) { return; }
                 // The live button state is read because move events carry no drag flag.
                 if ( Control.MouseButtons != MouseButtons.Left ) { return; }
 
@@ -252,11 +252,11 @@ namespace CurveComponents
 
                 if ( undo )
                 {
-                    param.Owner.RecordUndoEvent("Gumball drag");
+                    attributes.Owner.RecordUndoEvent("Gumball drag");
                     undo = false;
                 }
 
-                GumballDisplayConduit conduit = param.m_conduits[index];
+                GumballDisplayConduit conduit = attributes.m_conduits[index];
                 if ( conduit.PickResult.Mode == GumballMode.None ) { return; }
 
                 conduit.CheckShiftAndControlKeys();
@@ -277,13 +277,13 @@ namespace CurveComponents
                 // The fraction comes from the arc length up to t. For a curve of length 10 with
                 // 2.5 up to t, the parameter becomes 0.25. A zero-length curve uses the domain
                 // start instead.
-                param.Owner.Parameter = length == 0 ? domain.T0 : curve.GetLength(new Interval(domain.T0, t)) / length;
+                attributes.Owner.Parameter = length == 0 ? domain.T0 : curve.GetLength(new Interval(domain.T0, t)) / length;
 
                 // KeepGumballs is cleared again straight after the synchronous solve, so later
                 // solves rebuild the gumballs normally.
-                param.KeepGumballs = true;
-                param.Owner.ExpireSolution(true);
-                param.KeepGumballs = false;
+                attributes.KeepGumballs = true;
+                attributes.Owner.ExpireSolution(true);
+                attributes.KeepGumballs = false;
 
                 e.Cancel = true;
                     
@@ -294,11 +294,11 @@ namespace CurveComponents
             {
                 if ( index < 0 ) { return; }
                 if ( e.MouseButton != MouseButton.Left ) { return; }
-                if ( param != null )
+                if ( attributes != null )
                 {
                     // After release the gumballs are rebuilt at the curves' newly computed points.
-                    param.HideAllGumballs();
-                    if ( param.Selected ) { param.ShowAllGumballs(); }
+                    attributes.HideAllGumballs();
+                    if ( attributes.Selected ) { attributes.ShowAllGumballs(); }
                     e.View.Document.Views.Redraw();
                 }
 
