@@ -164,25 +164,25 @@ namespace CurveComponents
       Random rnd = new Random();
 
       int[] urlTable = new int[m_url.Count];
-      int[] urlIndex = new int[m_url.Count];
+      int[] urlKeys = new int[m_url.Count];
       for (int i = 0; i < m_url.Count; i++)
       {
         urlTable[i] = i;
-        urlIndex[i] = rnd.Next();
+        urlKeys[i] = rnd.Next();
       }
 
       int[] imgTable = new int[m_img.Count];
-      int[] imgIndex = new int[m_img.Count];
+      int[] imgKeys = new int[m_img.Count];
       for (int i = 0; i < m_img.Count; i++)
       {
         imgTable[i] = i;
-        imgIndex[i] = rnd.Next();
+        imgKeys[i] = rnd.Next();
       }
 
       if (Randomize == true)
       {
-        Array.Sort(urlIndex, urlTable);
-        Array.Sort(imgIndex, imgTable);
+        Array.Sort(urlKeys, urlTable);
+        Array.Sort(imgKeys, imgTable);
       }
 
       m_urlIndex = new List<int>(urlTable);
