@@ -164,7 +164,7 @@ Namespace ArrayComponents
                 ' is {A;a;B;null}.
                 Dim temp_output As New List(Of IGH_Goo)
                 Dim all_finished As Boolean = True
-                Dim stream_count As Integer
+                Dim item_index As Integer
 
                 For i As Integer = 0 To weaves.Count - 1
 
@@ -191,18 +191,18 @@ Namespace ArrayComponents
                     stream_index(weave_index) += 1
                     ' Every occurrence of an index advances that stream once. An index listed
                     ' twice in the pattern therefore takes two items per pass.
-                    stream_count = stream_index(weave_index)
+                    item_index = stream_index(weave_index)
 
                     ' Counters of consumed streams keep growing past Count, and this test stays
                     ' true, so they never need resetting.
-                    If stream_count >= streams(weave_index).Count Then
+                    If item_index >= streams(weave_index).Count Then
                         ' This stream has been consumed.
                         If NullGaps Then
                             temp_output.Add(Nothing)
                         End If
                     Else
                         ' Get the next item for the current stream.
-                        temp_output.Add(streams(weave_index)(stream_count))
+                        temp_output.Add(streams(weave_index)(item_index))
                         all_finished = False
                     End If
                 Next
