@@ -259,13 +259,12 @@ Namespace ArrayComponents
 			Dim culledList As List(Of IGH_Goo)
 			Dim inputList As New List(Of IGH_Goo)
 			Dim culledIndexList As New List(Of GH_Integer)
-			' Holds the Wrap input.
-			Dim locker As Boolean = False
+			Dim wrap As Boolean = False
 			Dim i, j, idx As Integer
 
 			If Not DA.GetDataList(0, inputList) Then Return
 			If Not DA.GetDataList(1, culledIndexList) Then Return
-			If Not DA.GetData(2, locker) Then Return
+			If Not DA.GetData(2, wrap) Then Return
 
 			If inputList.Count = 0 Then Return
 			If culledIndexList.Count = 0 Then
@@ -279,7 +278,7 @@ Namespace ArrayComponents
 				If culledIndexList(i) Is Nothing Then Continue For
 				idx = culledIndexList(i).Value
 				If idx < 0 OrElse idx >= inputList.Count Then
-					If locker Then
+					If wrap Then
 						' Wrapping folds the index into 0 to Count - 1. For a 5-item list, -1
 						' becomes 4 and 7 becomes 2.
 						idx = GH_MathUtil.WrapInteger(idx, inputList.Count)
