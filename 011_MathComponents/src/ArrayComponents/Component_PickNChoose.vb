@@ -87,13 +87,13 @@ Namespace ArrayComponents
         Protected Overrides Sub SolveInstance(ByVal DA As IGH_DataAccess)
 
             'Declare placeholder variables.
-            Dim weaves As New List(Of Integer)
+            Dim pattern As New List(Of Integer)
 
             'Attempt to fetch the pattern.
-            If Not (DA.GetDataList(Of Integer)(0, weaves)) Then Return
+            If Not (DA.GetDataList(Of Integer)(0, pattern)) Then Return
 
             'Check the list is not empty.
-            If weaves.Count = 0 Then Return
+            If pattern.Count = 0 Then Return
 
             'Collect input streams.
             Dim streams As New List(Of List(Of IGH_Goo))
@@ -109,8 +109,8 @@ Namespace ArrayComponents
             Dim output As New List(Of IGH_Goo)
 
             ' The pattern {0,1,0} on streams {A;B;C} and {a;b;c} gives {A;b;C}.
-            For i As Integer = 0 To weaves.Count - 1
-                Dim index As Integer = weaves(i)
+            For i As Integer = 0 To pattern.Count - 1
+                Dim index As Integer = pattern(i)
                 ' An out-of-range index yields a null, so later items still line up with
                 ' their pattern positions.
                 If index < 0 OrElse index >= streams.Count Then
