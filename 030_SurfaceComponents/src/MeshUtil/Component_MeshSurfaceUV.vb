@@ -190,14 +190,14 @@ Namespace SurfaceComponents.MeshUtil
     ''' Returns Nothing if any curve fails to give its ratio point, so no curve is fitted from a
     ''' partial set of points.
     ''' </summary>
-    Protected Function FitEqualizedIsoCurve(ByVal srf As Surface, ByVal c_set As List(Of Curve), ByVal dydx As Double) As Curve
+    Protected Function FitEqualizedIsoCurve(ByVal srf As Surface, ByVal c_set As List(Of Curve), ByVal ratio As Double) As Curve
       'Intersect each curve and build a uv point set
       Dim pt2_set As New List(Of Point2d)
       Dim c_pt2 As Point2d
 
       For i As Integer = 0 To c_set.Count - 1
         'get ratio point
-        c_pt2 = PointAtRatio(srf, c_set(i), dydx)
+        c_pt2 = PointAtRatio(srf, c_set(i), ratio)
         If Not c_pt2.IsValid Then Return Nothing
 
         pt2_set.Add(c_pt2)
@@ -210,10 +210,10 @@ Namespace SurfaceComponents.MeshUtil
     ''' Converts a fraction of arc length along C into surface u and v. Returns Point2d.Unset if either
     ''' step fails.
     ''' </summary>
-    Protected Function PointAtRatio(ByVal srf As Surface, ByVal C As Curve, ByVal dydx As Double) As Point2d
+    Protected Function PointAtRatio(ByVal srf As Surface, ByVal C As Curve, ByVal ratio As Double) As Point2d
       'Get point at ratio u percent
       Dim t As Double
-      If Not C.NormalizedLengthParameter(dydx, t) Then
+      If Not C.NormalizedLengthParameter(ratio, t) Then
         Return Point2d.Unset
       End If
 
