@@ -269,9 +269,9 @@ Partial Public Class Component_PullPoint : Inherits GH_TaskCapableComponent(Of C
 
   Public Overrides Function Read(reader As GH_IReader) As Boolean
     ' Files without the key open in Closest mode.
-    Dim parsing As Boolean = True
-    reader.TryGetBoolean("ClosestOnly", parsing)
-    ClosestOnly = parsing
+    Dim closest As Boolean = True
+    reader.TryGetBoolean("ClosestOnly", closest)
+    ClosestOnly = closest
     Return MyBase.Read(reader)
   End Function
 
