@@ -92,13 +92,13 @@ namespace VectorComponents.GridComponents
         // General and complicated function for creating dispersed particles on a sphere
         private P[] CreateCloud(int N)
         {
-            // Both arrays are N long; next starts as all zero structs, so the first pass adds no
+            // Both arrays are N long; motion starts as all zero structs, so the first pass adds no
             // momentum.
             P[] curr = new P[N - 1 + 1];                
             int i, j;
-            P[] next = new P[N - 1 + 1];                
+            P[] motion = new P[N - 1 + 1];                
             double error;
-            P[] delta;
+            P[] next;
             // A fixed seed makes the same N always give the same cloud between solutions.
             Random rnd = new Random(3456);                  
             for (i = 0; i <= N - 1; i++)                    
@@ -115,23 +115,23 @@ namespace VectorComponents.GridComponents
             
             for (j = 1; j <= 10000; j++)
             {
-                // P is a struct, so Clone copies the values and delta can change without touching
+                // P is a struct, so Clone copies the values and next can change without touching
                 // curr.
-                delta = (P[])curr.Clone();
+                next = (P[])curr.Clone();
                 
-                for (i = 0; i <= delta.Length - 1; i++)
-                    delta[i].Add(next[i]);                  
+                for (i = 0; i <= next.Length - 1; i++)
+                    next[i].Add(motion[i]);                  
 
-                DispersePoints(delta);                      
-                ConstrainPoints(delta);                     
+                DispersePoints(next);                      
+                ConstrainPoints(next);                     
                 
                 // Measured before curr is replaced, so it is the largest move of any one point
                 // during this pass.
-                error = MaxDeviation(curr, delta);          
+                error = MaxDeviation(curr, next);          
                 
-                next = Motion(curr, delta, 0.5);            
+                motion = Motion(curr, next, 0.5);            
                 
-                curr = delta;                               
+                curr = next;                               
                 // Stops once no point moved more than 0.005 in summed coordinate change, or after
                 // 10000 passes.
                 if (error < 0.005)                          
