@@ -156,15 +156,14 @@ namespace VectorComponents.GridComponents
                 for (int j = i + 1, loopTo1 = cloud.Length - 1; j <= loopTo1; j++)
                 {
                     Vector3d delta = cloud[j] - cloud[i];       
-                    // This holds the plain distance, not its square.
-                    double LenSqr = delta.Length;               
-                    if (LenSqr < 1e-64)                         
+                    double len = delta.Length;               
+                    if (len < 1e-64)                         
                         deltas[i] += new Vector3d(rnd.Next(-10, 10), rnd.Next(-10, 10), rnd.Next(-10, 10));
                     else
                     {
                         // Dividing by the distance cubed gives a push of size 1/d², so points 2
                         // apart push each other by 0.25.
-                        delta /= LenSqr * LenSqr * LenSqr;      
+                        delta /= len * len * len;      
                         deltas[i] = deltas[i] - delta;
                         deltas[j] = deltas[j] + delta;
                     }
