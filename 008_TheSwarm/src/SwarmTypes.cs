@@ -122,8 +122,8 @@ namespace TheSwarm
       try
       {
         string cache_folder = DBaseCacheFolder;
-        bool dir_exits = Directory.Exists(cache_folder);
-        if (!dir_exits)
+        bool dir_exists = Directory.Exists(cache_folder);
+        if (!dir_exists)
           return false;
 
         string file_name = DBaseCacheFile;
