@@ -16,7 +16,7 @@ Public Class Galapagos_NumericSettingsUI
 
 #Region " Private Implementations "
 
-    Private Sub Galapagos_AbortSettingsUI_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub Galapagos_NumericSettingsUI_Load(sender As Object, e As EventArgs) Handles Me.Load
         AssignGradients()
         AssignPresets()
         ' This sets the label for the current level, because the event only reports later changes.
