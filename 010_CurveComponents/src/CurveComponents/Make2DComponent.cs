@@ -164,12 +164,12 @@ namespace CurveComponents
 
             var inGeometry = new List<IGH_GeometricGoo>();
             var clippingPlanes = new List<Plane>();
-            ViewportInfo? m_view = null;
+            ViewportInfo? view = null;
             bool tangent_edges = false;
             bool tangent_seams = false;
 
             if (!access.GetDataList(0, inGeometry)) return;
-            if (!access.GetData(2, ref m_view)) return;
+            if (!access.GetData(2, ref view)) return;
             if (!access.GetData(3, ref tangent_edges)) return;
             if (!access.GetData(4, ref tangent_seams)) return;
 
@@ -189,7 +189,7 @@ namespace CurveComponents
                 IncludeTangentSeams = tangent_seams
             };
 
-            hlr.SetViewport(m_view);
+            hlr.SetViewport(view);
 
             foreach(var clipping_plane in clippingPlanes)
                 hlr.AddClippingPlane(clipping_plane);
