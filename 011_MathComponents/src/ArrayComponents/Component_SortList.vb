@@ -183,7 +183,7 @@ Namespace ArrayComponents
 
             If side = GH_VarParamSide.Output Then Return
 
-            Dim m_modified As Boolean = False
+            Dim modified As Boolean = False
 
             ' Captures the parameter layout before outputs are added or removed, so Sync can
             ' restore it afterwards.
@@ -197,7 +197,7 @@ Namespace ArrayComponents
                 If index < Params.Output.Count Then
                     output = Params.Output(index)
                 Else
-                    m_modified = True
+                    modified = True
                     output = New Param_GenericObject
                     Params.Output.Add(output)
                 End If
@@ -212,13 +212,13 @@ Namespace ArrayComponents
             ' nothing is removed.
             Dim num_removed As Integer = Params.Output.Count - Params.Input.Count
             For j As Integer = 1 To num_removed
-                m_modified = True
+                modified = True
                 Params.Output.RemoveAt(Params.Output.Count - 1)
             Next
             Params.Sync(sync)
 
             ' Parameter change is only raised when outputs were actually added or removed.
-            If m_modified Then
+            If modified Then
                 Params.OnParametersChanged()
             End If
 

@@ -280,19 +280,19 @@ Namespace SetComponents
             pManager.Register_IntegerParam("Index", "i", "Index of H in set.")
         End Sub
         Protected Overrides Sub SolveInstance(ByVal DA As Grasshopper.Kernel.IGH_DataAccess)
-            Dim m_data As IGH_QuickCast = Nothing
-            Dim m_set = New List(Of IGH_QuickCast)()
+            Dim data As IGH_QuickCast = Nothing
+            Dim members = New List(Of IGH_QuickCast)()
 
-            If DA.GetData(0, m_data) = False Then Return
-            If DA.GetDataList(1, m_set) = False Then Return
+            If DA.GetData(0, data) = False Then Return
+            If DA.GetDataList(1, members) = False Then Return
 
             Dim best_index = -1
             Dim best_score As Double = Double.MaxValue
-            For i As Integer = 0 To m_set.Count - 1
-                If m_set(i) Is Nothing Then Continue For
+            For i As Integer = 0 To members.Count - 1
+                If members(i) Is Nothing Then Continue For
 
                 Try
-                    Dim score As Double = m_data.QC_Distance(m_set(i))
+                    Dim score As Double = data.QC_Distance(members(i))
                     ' The strict less-than keeps the earliest member when scores tie.
                     If score < best_score Then
                         best_score = score
@@ -316,7 +316,7 @@ Namespace SetComponents
                 DA.SetData(0, Nothing)
                 DA.SetData(1, best_index)
             Else
-                DA.SetData(0, m_set(best_index))
+                DA.SetData(0, members(best_index))
                 DA.SetData(1, best_index)
             End If
         End Sub

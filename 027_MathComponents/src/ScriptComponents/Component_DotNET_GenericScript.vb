@@ -716,7 +716,7 @@ Public MustInherit Class Component_DotNET_GenericScript
         RemoveHandler sender.SourceCodeChanged, AddressOf Me.SourceCodeChanged
         Me.TriggerAutoSave(GH_AutoSaveTrigger.undefined)
 
-        Dim m_script_source As String = sender.GetScriptCode()
+        Dim script_source As String = sender.GetScriptCode()
         Dim additional_source As String = sender.GetAdditionalCode()
 
         ' The edited text is read before the editor is closed.
@@ -728,9 +728,9 @@ Public MustInherit Class Component_DotNET_GenericScript
         System.Windows.Forms.Application.DoEvents()
         ' Ordinal comparison, so even a change of letter case counts as an edit and recompiles.
         ' Identical text leaves the compiled type in place.
-        If Me.m_script.m_script_source.Equals(m_script_source, StringComparison.Ordinal) AndAlso Me.m_script.m_additional_source.Equals(additional_source, StringComparison.Ordinal) Then Exit Sub
+        If Me.m_script.m_script_source.Equals(script_source, StringComparison.Ordinal) AndAlso Me.m_script.m_additional_source.Equals(additional_source, StringComparison.Ordinal) Then Exit Sub
 
-        Me.m_script.m_script_source = m_script_source
+        Me.m_script.m_script_source = script_source
         Me.m_script.m_additional_source = additional_source
         Me.m_assembly_expired = True
         Me.ExpireSolution(True)
