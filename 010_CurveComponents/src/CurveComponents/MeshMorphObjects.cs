@@ -309,7 +309,7 @@ namespace CurveComponents
 
         protected override void SolveInstance(IGH_DataAccess DA)
         {
-            bool cone = true;
+            bool parallel = true;
 
             Mesh targetMesh = new Mesh();
             if (!DA.GetData(2, ref targetMesh)) return;
@@ -364,7 +364,7 @@ namespace CurveComponents
                     // with the tree for the regrouping below.
                     if (g != null)
                     {
-                        mcmg.Add(new MeshCageMorphGeometry(referenceMesh, targetMesh, g, cone));
+                        mcmg.Add(new MeshCageMorphGeometry(referenceMesh, targetMesh, g, parallel));
                     }
                     else
                     {
