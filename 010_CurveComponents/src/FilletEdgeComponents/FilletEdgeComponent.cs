@@ -224,8 +224,8 @@ namespace FilletEdgeComponents
 
       // The same radius list serves as both start and end radius, so every fillet has a constant
       // radius along its edge.
-      bool poly = b != BlendType.Chamfer;
-      var brepsOut = Brep.CreateFilletEdges(brep, indices, radii, radii, b, m, poly, DocumentTolerance(), DocumentAngleTolerance());
+      bool setbackFillets = b != BlendType.Chamfer;
+      var brepsOut = Brep.CreateFilletEdges(brep, indices, radii, radii, b, m, setbackFillets, DocumentTolerance(), DocumentAngleTolerance());
 
       if (brepsOut == null || brepsOut.Length == 0)
       {
