@@ -138,8 +138,8 @@ namespace DimensionComponents
             }
 
             System.Drawing.Color c = System.Drawing.Color.FromArgb(_random.Next(180), _random.Next(180), _random.Next(180));
-            PointOrderDisplay pld = new PointOrderDisplay(points, c);
-            _displayLists.Add(pld);
+            PointOrderDisplay pod = new PointOrderDisplay(points, c);
+            _displayLists.Add(pod);
         }
 
         public override bool IsPreviewCapable => true;
