@@ -137,13 +137,13 @@ namespace CurveComponents.Colours
       if (c1 == null) throw new ArgumentNullException("c1");
       if (c2 == null) throw new ArgumentNullException("c2");
 
-      double[] sum = null;
-      Array.Resize(ref sum, Wavelengths);
+      double[] difference = null;
+      Array.Resize(ref difference, Wavelengths);
       for (int i = 0; i < c1._luminance.Length; i++)
       {
-        sum[i] = c1._luminance[i] - c2._luminance[i];
+        difference[i] = c1._luminance[i] - c2._luminance[i];
       }
-      return new SpectralColour(sum, 0.5 * (c1.Alpha + c2.Alpha));
+      return new SpectralColour(difference, 0.5 * (c1.Alpha + c2.Alpha));
     }
 
     /// <summary>
