@@ -160,14 +160,14 @@ namespace CurveComponents
                 graphics.FillRectangle(Brushes.White, _grip);
                 graphics.DrawRectangle(Pens.Black, _grip);
 
-                var minituerText = string.Format("{0:0.000}", Owner.Parameter);
+                var parameterText = string.Format("{0:0.000}", Owner.Parameter);
                 var format = new StringFormat(StringFormatFlags.NoWrap)
                 {
                     Trimming = StringTrimming.EllipsisCharacter,
                     Alignment = StringAlignment.Center,
                     LineAlignment = StringAlignment.Center
                 };
-                graphics.DrawString(minituerText, GH_FontServer.StandardAdjusted, Brushes.Black, _grip, format);
+                graphics.DrawString(parameterText, GH_FontServer.StandardAdjusted, Brushes.Black, _grip, format);
 
                 graphics.DrawRectangle(Pens.Black, _rail);
             }
