@@ -294,11 +294,11 @@ namespace Galapagos.Solvers
             List<GP_Genome> retval = new List<GP_Genome>(couples.Count);
             // Starts at -1, so the first couple uses coalescence entry 0 and later couples go
             // round the list in order.
-            int alogrithm = -1;
+            int algorithm = -1;
             for (int i = 0; i < couples.Count; ++i)
             {
-                ++alogrithm;
-                alogrithm %= Settings.Coalescence.Count;
+                ++algorithm;
+                algorithm %= Settings.Coalescence.Count;
                 int dad_index = population.IndexOf(couples[i].Mother);
                 int mom_index = population.IndexOf(couples[i].Father);
                 // Couples whose parents are not in the founder population are skipped, so there
@@ -309,7 +309,7 @@ namespace Galapagos.Solvers
                 }
                 GP_Genome dad = population[dad_index];
                 GP_Genome mom = population[mom_index];
-                GP_Genome son = Settings.Coalescence[alogrithm].Coalesce(dad, mom);
+                GP_Genome son = Settings.Coalescence[algorithm].Coalesce(dad, mom);
                 if (son != null)
                 {
                     dad.Offspring += 1;
