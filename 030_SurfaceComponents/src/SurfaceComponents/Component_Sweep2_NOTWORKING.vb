@@ -51,11 +51,11 @@ Public Class Component_Sweep2_NOTWORKING
         Dim rail1 As Curve = Nothing
         Dim rail2 As Curve = Nothing
         Dim secs As New List(Of Curve)
-        Dim sameheigh As Boolean = False
+        Dim sameheight As Boolean = False
         If Not DA.GetData(0, rail1) Then Exit Sub
         If Not DA.GetData(1, rail2) Then Exit Sub
         If Not DA.GetDataList(2, secs) Then Exit Sub
-        If Not DA.GetData(3, sameheigh) Then Exit Sub
+        If Not DA.GetData(3, sameheight) Then Exit Sub
 
         ' An empty section list stops the solve silently.
         If secs.Count = 0 Then Exit Sub
@@ -70,7 +70,7 @@ Public Class Component_Sweep2_NOTWORKING
         sweep.ClosedSweep = rail1.IsClosed
         sweep.SweepTolerance = GH_Component.DocumentTolerance()
         sweep.AngleToleranceRadians = GH_Component.DocumentAngleTolerance()
-        sweep.MaintainHeight = sameheigh
+        sweep.MaintainHeight = sameheight
         Dim breps() As Brep = sweep.PerformSweep(rail1, rail2, secs)
 
         ' Three attempts run in order, each only when the previous gave nothing: a plain sweep, a
