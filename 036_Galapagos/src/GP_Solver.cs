@@ -299,21 +299,21 @@ namespace Galapagos.Solvers
             {
                 ++algorithm;
                 algorithm %= Settings.Coalescence.Count;
-                int dad_index = population.IndexOf(couples[i].Mother);
-                int mom_index = population.IndexOf(couples[i].Father);
+                int mom_index = population.IndexOf(couples[i].Mother);
+                int dad_index = population.IndexOf(couples[i].Father);
                 // Couples whose parents are not in the founder population are skipped, so there
                 // can be fewer offspring than couples.
-                if (dad_index < 0 || mom_index < 0)
+                if (mom_index < 0 || dad_index < 0)
                 {
                     continue;
                 }
-                GP_Genome dad = population[dad_index];
                 GP_Genome mom = population[mom_index];
-                GP_Genome son = Settings.Coalescence[algorithm].Coalesce(dad, mom);
+                GP_Genome dad = population[dad_index];
+                GP_Genome son = Settings.Coalescence[algorithm].Coalesce(mom, dad);
                 if (son != null)
                 {
-                    dad.Offspring += 1;
                     mom.Offspring += 1;
+                    dad.Offspring += 1;
                     retval.Add(son);
                 }
             }
