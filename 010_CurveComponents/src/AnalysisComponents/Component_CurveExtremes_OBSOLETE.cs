@@ -51,21 +51,21 @@ namespace AnalysisComponents
             if (!bbox.IsValid) return;
 
             // Construct two points far below and far above the bbox along the Plane.ZAxis direction at the x,y of the center of the bbox.
-            Point3d highest = bbox.PointAt(0.5, 0.5, 0.0); // center of the bbox, at it's base.
-            Point3d lowest = bbox.PointAt(0.5, 0.5, 1.0); // center of the bbox at it's highest point.
-            // This point ends up 1e8 below the base of the box, whatever its name. The curve point
+            Point3d lowest = bbox.PointAt(0.5, 0.5, 0.0); // center of the bbox, at it's base.
+            Point3d highest = bbox.PointAt(0.5, 0.5, 1.0); // center of the bbox at it's highest point.
+            // This point ends up 1e8 below the base of the box. The curve point
             // nearest to it is the lowest point, so that result goes to output 1, "Lowest". The
             // far offset makes distance depend mostly on height along P.ZAxis.
-            highest -= 1e8 * P.ZAxis;
+            lowest -= 1e8 * P.ZAxis;
             // This point ends up 1e8 above the top, so its closest curve point is the highest and
             // goes to output 0.
-            lowest += 1e8 * P.ZAxis;
+            highest += 1e8 * P.ZAxis;
 
             // Get point with closest point to this point.
             double t;
-            if (C.ClosestPoint(highest, out t)) DA.SetData(1, C.PointAt(t));
+            if (C.ClosestPoint(lowest, out t)) DA.SetData(1, C.PointAt(t));
             
-            if (C.ClosestPoint(lowest, out t)) DA.SetData(0, C.PointAt(t));
+            if (C.ClosestPoint(highest, out t)) DA.SetData(0, C.PointAt(t));
         }
 
         public override Guid ComponentGuid
