@@ -157,7 +157,7 @@ Namespace SurfaceComponents.MeshComponents
                 ' in parameter order so the quad follows the loop and does not cross itself.
                 kinks.Sort(AddressOf Component_MeshSimple.CompareKinkAngle)
                 kinks.RemoveRange(4, kinks.Count - 4)
-                kinks.Sort(AddressOf Component_MeshSimple.CompareKindParameter)
+                kinks.Sort(AddressOf Component_MeshSimple.CompareKinkParameter)
             End If
 
             Dim points As List(Of Point3d) = New List(Of Point3d)(4)
@@ -175,7 +175,7 @@ Namespace SurfaceComponents.MeshComponents
             Return -(A.Angle.CompareTo(B.Angle))
         End Function
 
-        Private Shared Function CompareKindParameter(ByVal A As Kink, ByVal B As Kink) As Integer
+        Private Shared Function CompareKinkParameter(ByVal A As Kink, ByVal B As Kink) As Integer
             Return (A.Param.CompareTo(B.Param))
         End Function
 
