@@ -53,29 +53,29 @@ Namespace SetComponents.SequenceLists
 #Region " Main Method "
 
     Protected Overrides Sub SolveInstance(ByVal DA As IGH_DataAccess)
-      Dim stepInterval As GH_Interval = Nothing
+      Dim range As GH_Interval = Nothing
       Dim limitsToInts As GH_Boolean = Nothing
       Dim count As GH_Integer = Nothing
       Dim seed As GH_Integer = Nothing
 
       'Data collection
-      If Not DA.GetData(0, stepInterval) Then Return 'No range -> exit
+      If Not DA.GetData(0, range) Then Return 'No range -> exit
       If Not DA.GetData(1, count) Then Return 'No count -> exit
       If Not DA.GetData(2, seed) Then Return 'No seed -> exit
       ' All four inputs are required, and a missing one leaves the output empty.
       If Not DA.GetData(3, limitsToInts) Then Return 'No integer clamp -> exit
 
       'Data correctness
-      If Not stepInterval.IsValid Then Return 'Invalid stepInterval -> exit
+      If Not range.IsValid Then Return 'Invalid range -> exit
       ' A count of zero or less gives no output and no message.
       If count.Value <= 0 Then Return 'Invalid count -> exit
 
       'Data processing
-      Dim dom = stepInterval.Value
+      Dim dom = range.Value
       If Not dom.IsIncreasing Then
         'Ensure correct input
-        stepInterval = stepInterval.DuplicateInterval
-        dom = stepInterval.Value
+        range = range.DuplicateInterval
+        dom = range.Value
         dom.MakeIncreasing()
       End If
       Dim list_out As New List(Of GH_Number)
@@ -83,10 +83,10 @@ Namespace SetComponents.SequenceLists
       ' each time.
       Dim Rnd As New Random(seed.Value)
       For i = 1 To count.Value
-        dom = stepInterval.Value
+        dom = range.Value
 
         ' NextDouble returns values in [0, 1). Domain 2..6 with a draw of 0.25 gives 3.
-        Dim result As Double = dom.T0 + Rnd.NextDouble * stepInterval.Value.Length
+        Dim result As Double = dom.T0 + Rnd.NextDouble * range.Value.Length
         ' Convert.ToInt32 rounds halves to even, so 2.5 becomes 2 and 3.5 becomes 4. The values
         ' are still output as numbers, and results outside the Int32 range throw.
         If limitsToInts.Value Then result = Convert.ToInt32(result)
