@@ -132,13 +132,13 @@ Namespace ScriptComponents
     ''' object y, ref object A".
     ''' </summary>
     Private Function CodeBlock_Parameters() As String
-      Dim IN_PARANS As String = CodeBlock_InputParameters()
+      Dim IN_PARAMS As String = CodeBlock_InputParameters()
       Dim OUT_PARAMS As String = CodeBlock_OutputParameters()
 
-      If String.IsNullOrEmpty(IN_PARANS) AndAlso String.IsNullOrEmpty(OUT_PARAMS) Then Return String.Empty
-      If String.IsNullOrEmpty(IN_PARANS) Then Return OUT_PARAMS
-      If String.IsNullOrEmpty(OUT_PARAMS) Then Return IN_PARANS
-      Return IN_PARANS & ", " & OUT_PARAMS
+      If String.IsNullOrEmpty(IN_PARAMS) AndAlso String.IsNullOrEmpty(OUT_PARAMS) Then Return String.Empty
+      If String.IsNullOrEmpty(IN_PARAMS) Then Return OUT_PARAMS
+      If String.IsNullOrEmpty(OUT_PARAMS) Then Return IN_PARAMS
+      Return IN_PARAMS & ", " & OUT_PARAMS
     End Function
     ''' <summary>
     ''' Both a null hint and an empty TypeName fall back to "object". List access wraps the type, so
