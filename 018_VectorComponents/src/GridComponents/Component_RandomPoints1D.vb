@@ -95,11 +95,11 @@ Public Class Component_RandomPoints1D
         End If
       Next
       Dim r As Double = param_interval.ParameterAt(randomizer.NextDouble())
-      Dim len0 As Double = params(maxSpacingIndex + 0)
-      Dim len1 As Double = params(maxSpacingIndex + 1)
+      Dim t0 As Double = params(maxSpacingIndex + 0)
+      Dim t1 As Double = params(maxSpacingIndex + 1)
       ' new_t lies between its two neighbours, so inserting it at maxSpacingIndex + 1 keeps the
       ' list sorted. For example, with the gap [0, 1] and r = 0.6, new_t is 0.6.
-      Dim new_t As Double = New Interval(len0, len1).ParameterAt(r)
+      Dim new_t As Double = New Interval(t0, t1).ParameterAt(r)
       params.Insert(maxSpacingIndex + 1, new_t)
     End While
 
