@@ -64,7 +64,7 @@ namespace VectorComponents.PointComponents
             double Rmax;                                    
             int j;                                          
             double u_, v_, w_;                              
-            Node3Proximity closestDist;                     
+            Node3Proximity proximity;                     
             var cpt = new List<Point3d>();                  
             DA.GetDataList(3, cpt);                         
 
@@ -152,13 +152,13 @@ namespace VectorComponents.PointComponents
                         v_ = bbox.Y.ParameterAt(rnd.NextDouble());
                         w_ = bbox.Z.ParameterAt(rnd.NextDouble());
                         
-                        closestDist = new Node3Proximity(new Node3(u_, v_, w_, -1), -1, 1);
+                        proximity = new Node3Proximity(new Node3(u_, v_, w_, -1), -1, 1);
                         
-                        cprx.SolveProximity(closestDist);
+                        cprx.SolveProximity(proximity);
                         
-                        if (closestDist.DistanceList[0] > rad)
+                        if (proximity.DistanceList[0] > rad)
                         {
-                            rad = closestDist.DistanceList[0];
+                            rad = proximity.DistanceList[0];
                             bu = u_;
                             bv = v_;
                             bw = w_;
