@@ -80,7 +80,7 @@ Public Class GalapagosObject
 #Region "Serialisation"
   ''' <summary>
   ''' Genes are written as a count followed by an indexed "gene" list, and Read loops over that
-  ''' count. The settings are written as the UTF-8 bytes of their JSON text and are left out when
+  ''' count. The settings are written as the UTF-8 bytes of their XML text and are left out when
   ''' there are none or the text is empty.
   ''' </summary>
   Public Overrides Function Write(ByVal writer As GH_IO.Serialization.GH_IWriter) As Boolean
@@ -93,10 +93,10 @@ Public Class GalapagosObject
     Next
 
     If (Not Me.Settings Is Nothing) Then
-      Dim json As String = Me.Settings.Serialize()
-      If (Not String.IsNullOrEmpty(json)) Then
+      Dim xml As String = Me.Settings.Serialize()
+      If (Not String.IsNullOrEmpty(xml)) Then
         Dim enc As New System.Text.UTF8Encoding()
-        Dim raw As Byte() = enc.GetBytes(json)
+        Dim raw As Byte() = enc.GetBytes(xml)
         chunk.SetByteArray("solver_settings", raw)
       End If
     End If
@@ -123,9 +123,9 @@ Public Class GalapagosObject
       If (chunk.ItemExists("solver_settings")) Then
         Dim raw As Byte() = chunk.GetByteArray("solver_settings")
         Dim enc As New System.Text.UTF8Encoding()
-        Dim json As String = enc.GetString(raw)
-        If (Not String.IsNullOrEmpty(json)) Then
-          m_settings.Deserialize(json)
+        Dim xml As String = enc.GetString(raw)
+        If (Not String.IsNullOrEmpty(xml)) Then
+          m_settings.Deserialize(xml)
         End If
         ' If the loaded settings carry no coupling entries, the default ones are added.
         If (m_settings.GA_Coupling.Count = 0) Then
