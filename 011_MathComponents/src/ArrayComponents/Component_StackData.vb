@@ -47,10 +47,10 @@ Public Class Component_StackData
         ' An empty data list or an empty pattern produces no output.
         If G_in.Count = 0 Then Return
 
-        Dim G_grid As New List(Of Integer)
-        If Not DA.GetDataList(1, G_grid) Then Return
+        Dim G_pattern As New List(Of Integer)
+        If Not DA.GetDataList(1, G_pattern) Then Return
 
-        If G_grid.Count = 0 Then Return
+        If G_pattern.Count = 0 Then Return
 
         Dim G_out As New List(Of IGH_Goo)
 
@@ -59,10 +59,10 @@ Public Class Component_StackData
         For i As Int32 = 0 To G_in.Count - 1
             P += 1
             ' The pattern wraps. With counts {2} every item appears twice.
-            If P >= G_grid.Count Then P = 0
+            If P >= G_pattern.Count Then P = 0
             ' A count of zero or below runs the loop zero times, so that item is dropped from the
             ' output.
-            For k As Int32 = 1 To G_grid(P)
+            For k As Int32 = 1 To G_pattern(P)
                 G_out.Add(G_in(i))
             Next
         Next
