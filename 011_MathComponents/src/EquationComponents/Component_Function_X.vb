@@ -92,7 +92,7 @@ Namespace EquationComponents
         ''' Evaluates the expression of input 0 of the owner with its expression variable inputs, each
         ''' named by its nickname, into output 0. The cache belongs to the owner.
         ''' </summary>
-        Friend Shared Sub SolveExpression(ByVal owner As GH_Component, ByVal DA As Grasshopper.Kernel.IGH_DataAccess, ByRef m_CachedExpression As String, ByRef m_CachedQueue As Queue(Of GH_ParserSymbol))
+        Friend Shared Sub SolveExpression(ByVal owner As GH_Component, ByVal DA As Grasshopper.Kernel.IGH_DataAccess, ByRef cachedExpression As String, ByRef cachedQueue As Queue(Of GH_ParserSymbol))
             Dim Params As GH_ComponentParamServer = owner.Params
             'Retrieve the expression string.
             Dim sExp As GH_String = Nothing
@@ -139,15 +139,15 @@ Namespace EquationComponents
             Dim ep As New GH_ExpressionParser
 
             'Update the cache for faster performance.
-            If (Not sExp.Value.Equals(m_CachedExpression)) Then
-                m_CachedExpression = sExp.Value
+            If (Not sExp.Value.Equals(cachedExpression)) Then
+                cachedExpression = sExp.Value
                 ' The cache key is the raw text, while the symbols are built from the rewritten
                 ' text. An unchanged expression therefore skips both the rewrite and the symbol
                 ' pass.
                 sExp = New GH_String(GH_ExpressionSyntaxWriter.RewriteAll(sExp.Value))
 
                 ep.CacheSymbols(sExp.Value)
-                m_CachedQueue = ep.CachedSymbols()
+                cachedQueue = ep.CachedSymbols()
             End If
 
             Try
@@ -158,7 +158,7 @@ Namespace EquationComponents
                 Next
 
                 'Evaluate the cached expression and set results.
-                Dim ghVariant As GH_Variant = ep.Evaluate(m_CachedQueue)
+                Dim ghVariant As GH_Variant = ep.Evaluate(cachedQueue)
                 ' A Null result is a warning rather than an error and lists the values in input
                 ' order. For example, x = 2 and y = 3 give " 2, 3" once the trailing comma is
                 ' trimmed.
