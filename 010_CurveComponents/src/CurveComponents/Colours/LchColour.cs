@@ -26,7 +26,7 @@ namespace CurveComponents.Colours
       _c = c;
       _h = h;
     }
-    public LchColour(double l, double a, double b) : this(l, a, b, 1f){}
+    public LchColour(double l, double c, double h) : this(l, c, h, 1f){}
 
     public LchColour(double l, double c, double h,
       double alpha) : base(alpha)
@@ -77,9 +77,9 @@ namespace CurveComponents.Colours
 
     public LabColour ToLabColour()
     {
-      double l, a;
-      LchToLab(L, C, H, out l, out a);
-      return new LabColour(L, l, a, Alpha);
+      double a, b;
+      LchToLab(L, C, H, out a, out b);
+      return new LabColour(L, a, b, Alpha);
     }
 
     public XyzColour ToXyzColour()
