@@ -85,7 +85,7 @@ namespace CurveComponents.Colours
     public override IColour Normalise()
     {
       double x = Math.Min(Math.Max(_x, 0), XRange);
-      double y = Math.Min(Math.Max(_y, 0), 100);
+      double y = Math.Min(Math.Max(_y, 0), YRange);
       double z = Math.Min(Math.Max(_z, 0), ZRange);
       return new XyzColour(x, y, z, Alpha);
     }
