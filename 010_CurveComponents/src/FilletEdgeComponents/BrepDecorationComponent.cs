@@ -102,13 +102,13 @@ namespace FilletEdgeComponents
 
       if (Params.Input.Count > 0)
       {
-        var brepGeometryGoos = Params.Input[0] as IGH_Param;
-        if (brepGeometryGoos == null) return;
+        var brepParam = Params.Input[0] as IGH_Param;
+        if (brepParam == null) return;
 
         // Depth testing is switched off so labels on hidden edges still show; the pop must always
         // pair with this push.
         args.Display.PushDepthTesting(false);
-        foreach (var goo in brepGeometryGoos.VolatileData.AllData(true))
+        foreach (var goo in brepParam.VolatileData.AllData(true))
         {
           Brep b;
           if (goo.CastTo(out b))
