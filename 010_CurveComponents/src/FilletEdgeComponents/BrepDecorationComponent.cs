@@ -102,7 +102,7 @@ namespace FilletEdgeComponents
 
       if (Params.Input.Count > 0)
       {
-        var brepParam = Params.Input[0] as IGH_Param;
+        var brepParam = Params.Input[0];
         if (brepParam == null) return;
 
         // Depth testing is switched off so labels on hidden edges still show; the pop must always
