@@ -145,19 +145,19 @@ namespace CacheComponents
     public override void AppendAdditionalMenuItems(ToolStripDropDown menu)
     {
       base.AppendAdditionalMenuItems(menu);
-      var remove_item = new ToolStripMenuItem("Clear Cache", null, (s, e) =>
+      var item = new ToolStripMenuItem("Clear Cache", null, (s, e) =>
       {
         // Clearing does not expire the solution, so outputs keep the old keys until the next
         // recompute.
         _dict.Clear();
       });
-      menu.Items.Add(remove_item);
-      remove_item = new ToolStripMenuItem("Export...", null, OnExportCache);
+      menu.Items.Add(item);
+      item = new ToolStripMenuItem("Export...", null, OnExportCache);
       // Export is enabled only when there is something to write.
-      remove_item.Enabled = _dict.Keys.Count > 0;
-      menu.Items.Add(remove_item);
-      remove_item = new ToolStripMenuItem("Import...", null, OnImportCache);
-      menu.Items.Add(remove_item);
+      item.Enabled = _dict.Keys.Count > 0;
+      menu.Items.Add(item);
+      item = new ToolStripMenuItem("Import...", null, OnImportCache);
+      menu.Items.Add(item);
     }
   }
 
