@@ -218,12 +218,12 @@ namespace Commands.Commands.ArrayCurveAdvanced
             };
             if (refDim <= m_min_value) return;
 
-            var targetSide = m_parameters.X;
+            var x = m_parameters.X;
             var y = m_parameters.Y;
             var z = m_parameters.Z;
             ArrayCurveAxisSize target = axis switch
             {
-                Axis.X => targetSide,
+                Axis.X => x,
                 Axis.Y => y,
                 _       => z,
             };
@@ -243,20 +243,20 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 target.Start = value;
 
                 // only scale along the remaining axes proportionally (not edited axis again)
-                if (axis != Axis.X && m_box_x > m_min_value) targetSide.Start = m_box_x * ratio;
+                if (axis != Axis.X && m_box_x > m_min_value) x.Start = m_box_x * ratio;
                 if (axis != Axis.Y && m_box_y > m_min_value) y.Start           = m_box_y * ratio;
                 if (axis != Axis.Z && m_box_z > m_min_value) z.Start           = m_box_z * ratio;
 
                 // on uniform mode toggle sync mid & end, overriting widget input
                 if (!YUseMidSize)
                 {
-                    targetSide.Mid = targetSide.Start;
+                    x.Mid = x.Start;
                     y.Mid           = y.Start;
                     z.Mid           = z.Start;
                 }
                 if (!YUseEndSize)
                 {
-                    targetSide.End = targetSide.Start;
+                    x.End = x.Start;
                     y.End           = y.Start;
                     z.End           = z.Start;
                 }
@@ -319,12 +319,12 @@ namespace Commands.Commands.ArrayCurveAdvanced
             };
             if (refDim <= m_min_value) return;
 
-            var targetSide = m_parameters.X;
+            var x = m_parameters.X;
             var y = m_parameters.Y;
             var z = m_parameters.Z;
             ArrayCurveAxisSize target = axis switch
             {
-                Axis.X => targetSide,
+                Axis.X => x,
                 Axis.Y => y,
                 _       => z,
             };
@@ -340,7 +340,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 // disabled axis keeps mirroring its Start.
                 double ratio = value / refDim;
                 target.Mid = value;
-                if (axis != Axis.X && targetSide.MidEnabled && m_box_x > m_min_value) targetSide.Mid = m_box_x * ratio;
+                if (axis != Axis.X && x.MidEnabled && m_box_x > m_min_value) x.Mid = m_box_x * ratio;
                 if (axis != Axis.Y && y.MidEnabled        && m_box_y > m_min_value) y.Mid          = m_box_y * ratio;
                 if (axis != Axis.Z && z.MidEnabled        && m_box_z > m_min_value) z.Mid          = m_box_z * ratio;
             }
@@ -381,12 +381,12 @@ namespace Commands.Commands.ArrayCurveAdvanced
             };
             if (refDim <= m_min_value) return;
 
-            var targetSide = m_parameters.X;
+            var x = m_parameters.X;
             var y = m_parameters.Y;
             var z = m_parameters.Z;
             ArrayCurveAxisSize target = axis switch
             {
-                Axis.X => targetSide,
+                Axis.X => x,
                 Axis.Y => y,
                 _       => z,
             };
@@ -399,7 +399,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 // the mid rule.
                 double ratio = value / refDim;
                 target.End = value;
-                if (axis != Axis.X && targetSide.EndEnabled && m_box_x > m_min_value) targetSide.End = m_box_x * ratio;
+                if (axis != Axis.X && x.EndEnabled && m_box_x > m_min_value) x.End = m_box_x * ratio;
                 if (axis != Axis.Y && y.EndEnabled        && m_box_y > m_min_value) y.End          = m_box_y * ratio;
                 if (axis != Axis.Z && z.EndEnabled        && m_box_z > m_min_value) z.End          = m_box_z * ratio;
             }
