@@ -473,9 +473,9 @@ namespace Commands.Commands.ArrayCurveAdvanced
                         // Example: a start segment spanning 100 to 200 with a request over 120 to
                         // 170 gives fractions 0.2 and 0.7, so a segment spanning 300 to 350 uses
                         // 310 to 335.
-                        double tLoalign = Math.Max(0.0, Math.Min(1.0, (arcStart - globalArcStart) / globalLen));
+                        double tLoAlign = Math.Max(0.0, Math.Min(1.0, (arcStart - globalArcStart) / globalLen));
                         double tHiAlign = Math.Max(0.0, Math.Min(1.0, (arcEnd - globalArcStart) / globalLen));
-                        effStart = segLo + tLoalign * (segHi - segLo);
+                        effStart = segLo + tLoAlign * (segHi - segLo);
                         effEnd = segLo + tHiAlign * (segHi - segLo);
                     }
                     else
@@ -538,7 +538,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                     int maxIter = 16;
                     int workKount0 = parameters.ObjectCount + anchorOverhang;
                     int prevKount0 = -1;
-                    double seg = RhinoMath.SqrtEpsilon;
+                    double junctionTol = RhinoMath.SqrtEpsilon;
 
                     // Centred ends at a shared junction put two members on the same point and one
                     // is dropped, so the count grows by one per such junction and is redistributed
@@ -552,7 +552,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
                         if (parameters.CenterObjectsOnEnds)
                             for (int si = 0; si < numSegments - 1; si++)
                                 if (segLength[si] > 0.0 && segLength[si + 1] > 0.0
-                                    && Math.Abs(segArcEnd[si] - segArcStart[si + 1]) <= seg
+                                    && Math.Abs(segArcEnd[si] - segArcStart[si + 1]) <= junctionTol
                                     && segedArr0[si] >= 2 && segedArr0[si + 1] >= 1)
                                     extraJunctions++;
 
@@ -2209,16 +2209,16 @@ namespace Commands.Commands.ArrayCurveAdvanced
             tf = Transform.Identity;
             if (curve == null || !curve.IsValid || parameters == null) return false;
 
-            Vector3d zero = default;
+            Vector3d scaledSize = default;
             if (parameters.OffsetsAsPercentage)
             {
                 // Percentage offsets use the size at the start of the ramp, so the frame matches
                 // the first member's offset.
-                var scaled_mid = EvaluateScaleTriple(0.0, parameters);
-                zero = new Vector3d(scaled_mid.sx, scaled_mid.sy, scaled_mid.sz);
+                var scaled_start = EvaluateScaleTriple(0.0, parameters);
+                scaledSize = new Vector3d(scaled_start.sx, scaled_start.sy, scaled_start.sz);
             }
 
-            Transform placement = CalculatePlacementTransform(curve, t, parameters, zero);
+            Transform placement = CalculatePlacementTransform(curve, t, parameters, scaledSize);
             if (!placement.IsValid) return false;
 
             Transform align = Transform.Identity;
