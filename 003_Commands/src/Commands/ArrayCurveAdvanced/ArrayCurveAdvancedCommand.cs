@@ -292,13 +292,13 @@ namespace Commands.Commands.ArrayCurveAdvanced
         // units, with StartLocation and EndLocation turned from curve parameters into lengths.
         // Example: on a 50-unit curve, a start at its midpoint shows as 25.
         var span_max = span_percent ? 100.0 : GetCurveTotalLength();
-        var span_min = span_percent ? m_view_model.StartPercent : LengthFromT(m_view_model.StartLocation);
-        var span_max_value = span_percent ? m_view_model.EndPercent : LengthFromT(m_view_model.EndLocation);
+        var span_start = span_percent ? m_view_model.StartPercent : LengthFromT(m_view_model.StartLocation);
+        var span_end = span_percent ? m_view_model.EndPercent : LengthFromT(m_view_model.EndLocation);
         // Percent values show 2 decimals, and lengths use the document's distance display
         // precision.
         var span_precision = span_percent ? 2 : doc.ModelDistanceDisplayPrecision;
-        start_option = new OptionDouble(Math.Round(span_min, span_precision), 0.0, span_max);
-        end_option = new OptionDouble(Math.Round(span_max_value, span_precision), 0.0, span_max);
+        start_option = new OptionDouble(Math.Round(span_start, span_precision), 0.0, span_max);
+        end_option = new OptionDouble(Math.Round(span_end, span_precision), 0.0, span_max);
         var idxStart = opt.AddOptionDouble(Localization.LocalizeString("Start", 262), ref start_option);
         var idxEnd = opt.AddOptionDouble(Localization.LocalizeString("End", 263), ref end_option);
         var useObjectSizeToggle = new OptionToggle(m_view_model.UseObjectSize, Localization.LocalizeString("Off", 264), Localization.LocalizeString("On", 265));
