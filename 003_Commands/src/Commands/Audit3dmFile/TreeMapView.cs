@@ -1740,7 +1740,7 @@ namespace Commands.Commands.Audit3dmFile
       // the same spot again drills one level deeper.
       bool isInTreeMode = SelectionPath.Count > 0;
 
-      bool nothingWasSelected = false;
+      bool clickInSelected = false;
 
       SliceRectangle<string> currentSelected = Rectangles.FirstOrDefault(r =>
         r.Id == SelectedRectangleId);
@@ -1750,7 +1750,7 @@ namespace Commands.Commands.Audit3dmFile
         Rectangle currentSelectedRect = new Rectangle(currentSelected.X, currentSelected.Y, currentSelected.Width, currentSelected.Height);
         if (currentSelectedRect.Contains((Point)location))
         {
-          nothingWasSelected = true;
+          clickInSelected = true;
         }
       }
 
@@ -1785,7 +1785,7 @@ namespace Commands.Commands.Audit3dmFile
       {
         // Clicking the selected rectangle again drills one level down, clicking elsewhere within the
         // selection path picks the innermost rectangle, and clicking outside of it starts over.
-        if (nothingWasSelected)
+        if (clickInSelected)
         {
           // Same rectangle as before: drill to the next smaller rectangle under the pointer
           int selectedIndex = containingRects.FindIndex(r => r.Id == SelectedRectangleId);
@@ -1810,10 +1810,10 @@ namespace Commands.Commands.Audit3dmFile
               // so the path does not grow without limit.
               SelectionPath.Remove(SelectedRectangleId.Value);
 
-              SliceRectangle<string> parentSelectRect = containingRects.First();
-              SelectionRectangle = SelectionBoundsFor(parentSelectRect);
-              SelectedRectangleId = parentSelectRect.Id;
-              SelectionPath.Add(parentSelectRect.Id);
+              SliceRectangle<string> innermostRect = containingRects.First();
+              SelectionRectangle = SelectionBoundsFor(innermostRect);
+              SelectedRectangleId = innermostRect.Id;
+              SelectionPath.Add(innermostRect.Id);
             }
           }
           catch (Exception exception)
