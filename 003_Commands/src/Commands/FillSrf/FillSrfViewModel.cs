@@ -920,7 +920,7 @@ namespace Commands.Commands.FillSrf
             if (overlapCurves.Count() == 0) return;
           
             var numCurves = overlapCurves.Count;
-            var remainingCurveContinuities = new List<ObjRefContinuity>();
+            var overlappedCurveContinuities = new List<ObjRefContinuity>();
             for (var keepCurveIndex = 0; keepCurveIndex < numCurves; keepCurveIndex++)
             {
                 var keepCurveCt = overlapCurves[keepCurveIndex];
@@ -957,25 +957,25 @@ namespace Commands.Commands.FillSrf
                         {
                             if (removerInsideKeeper)
                             {
-                                remainingCurveContinuities.Add(removeCurveCt); // Keep the outer one instead of the same
+                                overlappedCurveContinuities.Add(removeCurveCt); // Keep the outer one instead of the same
                             }
                             else
                             {
-                                remainingCurveContinuities.Add(keepCurveCt); 
+                                overlappedCurveContinuities.Add(keepCurveCt); 
                             }
                         }
                         else
                         {
                             if (removerInsideKeeper)
                             {
-                                remainingCurveContinuities.Add(removeCurveCt);
+                                overlappedCurveContinuities.Add(removeCurveCt);
                             }
                         }
                     }
                 }
             }
             // Remove overlapped curves
-            foreach (var extra in remainingCurveContinuities)
+            foreach (var extra in overlappedCurveContinuities)
             {
                 Model.ConstraintObjectRefs.Remove(extra);
             }
@@ -1050,7 +1050,7 @@ namespace Commands.Commands.FillSrf
                     paramList.Sort();
                     // Remember the original direction, since sorting works on an increasing
                     // interval. A decreasing domain is swapped back afterwards.
-                    var inputForce = inputInterval.IsIncreasing;
+                    var inputIncreasing = inputInterval.IsIncreasing;
                     inputInterval.MakeIncreasing();
                     var sortedStartIt = paramList.First();
                     var sortedEndIt = paramList.Last();
@@ -1064,7 +1064,7 @@ namespace Commands.Commands.FillSrf
                     {
                         inputInterval.T1 = sortedEndIt;
                     }
-                    if (!inputForce)
+                    if (!inputIncreasing)
                         inputInterval.Swap();
                 }
                 // A singleton interval, such as two intersections at the same parameter, would
