@@ -981,9 +981,9 @@ namespace Commands.Commands.Audit3dmFile
                     treeEntry.Children.Add(BuildLayerTreeItem(item));
                 else
                 {
-                    var savedFacetTreeItem = new TreeGridItem { Expanded = false };
-                    savedFacetTreeItem.Values = new object[] { GetImageForEntry(item), ComputeTitleForEntry(item), " ", FormatSize(item.SizeInBytes), item.Id.ToString() };
-                    treeEntry.Children.Add(savedFacetTreeItem);
+                    var entryTreeItem = new TreeGridItem { Expanded = false };
+                    entryTreeItem.Values = new object[] { GetImageForEntry(item), ComputeTitleForEntry(item), " ", FormatSize(item.SizeInBytes), item.Id.ToString() };
+                    treeEntry.Children.Add(entryTreeItem);
                 }
             }
             return treeEntry;
@@ -991,7 +991,7 @@ namespace Commands.Commands.Audit3dmFile
 
         private TreeGridItem BuildTableTreeItem(AuditEntry auditEntry)
         {
-            var facetTreeItem = new TreeGridItem { Expanded = false };
+            var tableTreeItem = new TreeGridItem { Expanded = false };
             Eto.Drawing.Image image = GetImageForTableTCode(auditEntry.TCODE);
             var name = string.IsNullOrWhiteSpace(auditEntry.Name) ? auditEntry.ObjectType.ToString() : auditEntry.Name;
             List<AuditEntry> children = auditEntry.Children;
@@ -1008,7 +1008,7 @@ namespace Commands.Commands.Audit3dmFile
             // The count shows the entry's own children even when the object table is regrouped by
             // layer below. The number may therefore differ from the number of rows shown under it.
             var count = auditEntry.Children is { Count: > 0 } ? auditEntry.Children.Count.ToString() : "";
-            facetTreeItem.Values = new object[] { image, name, count, FormatSize(auditEntry.SizeInBytes), auditEntry.Id.ToString() };
+            tableTreeItem.Values = new object[] { image, name, count, FormatSize(auditEntry.SizeInBytes), auditEntry.Id.ToString() };
             if (children != null && children.Any())
             {
                 var sortedChildren = children.OrderByDescending(s => s.SizeInBytes).ToList();
@@ -1028,7 +1028,7 @@ namespace Commands.Commands.Audit3dmFile
                 foreach (var child in sortedChildren)
                 {
                     if (child.ModelComponentType == ModelComponentType.Layer)
-                        facetTreeItem.Children.Add(BuildLayerTreeItem(child));
+                        tableTreeItem.Children.Add(BuildLayerTreeItem(child));
                     else
                     {
                         var childTreeItem = new TreeGridItem { Expanded = false };
@@ -1071,18 +1071,18 @@ namespace Commands.Commands.Audit3dmFile
                             }
                         }
                         childTreeItem.Values = new object[] { childImage, ComputeTitleForEntry(child), " ", FormatSize(child.SizeInBytes), child.Id.ToString() };
-                        facetTreeItem.Children.Add(childTreeItem);
+                        tableTreeItem.Children.Add(childTreeItem);
                     }
                 }
                 if (smallerItems != null && smallerItems.Count > 0)
                 {
                     // The group row is appended after the sorted children, so it always comes last
                     // under its parent.
-                    facetTreeItem.Children.Add(BuildSmallerItemsTreeEntry(smallerItems, parentSmallerItemsId));
+                    tableTreeItem.Children.Add(BuildSmallerItemsTreeEntry(smallerItems, parentSmallerItemsId));
                 }
             }
 
-            return facetTreeItem;
+            return tableTreeItem;
         }
 
         private TreeGridItem BuildLayerTreeItem(AuditEntry layerNode)
