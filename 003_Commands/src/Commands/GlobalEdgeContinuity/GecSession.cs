@@ -551,7 +551,7 @@ namespace Commands.Commands.GlobalEdgeContinuity
             // Pre-build preview geometry for all objects being dragged
             var changes = new Dictionary<Guid, List<BrepFace>>();
 
-            var gripObjects = new List<Point3d>();
+            var gripLocations = new List<Point3d>();
             // Materialised because RefreshSurface can register Breps while this runs.
             foreach (var id in Guids.Concat(autoAddedIds).ToList())
             {
@@ -567,7 +567,7 @@ namespace Commands.Commands.GlobalEdgeContinuity
                 if (brepPreview == null) continue;
 
                 changes[id] = brepPreview.Faces.ToList();
-                gripObjects.AddRange(grips.Select(g => g.CurrentLocation));
+                gripLocations.AddRange(grips.Select(g => g.CurrentLocation));
             }
 
             // A tick is skipped only when the same objects are dragged and every grip is at the
@@ -575,13 +575,13 @@ namespace Commands.Commands.GlobalEdgeContinuity
             // below still runs.
             if (changes.Count > 0
                 && _activeDragGuids.SetEquals(changes.Keys)
-                && gripObjects.SequenceEqual(_lastGripState))
+                && gripLocations.SequenceEqual(_lastGripState))
             {
                 return; // live drag tick, no change, skip refresh
             }
             // Stored before the refreshes, so the next tick compares against this tick's
             // positions.
-            _lastGripState = gripObjects;
+            _lastGripState = gripLocations;
 
             foreach (var kvpDrag in changes)
             {
