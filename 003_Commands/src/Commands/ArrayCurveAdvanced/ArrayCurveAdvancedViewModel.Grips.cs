@@ -72,17 +72,17 @@ namespace Commands.Commands.ArrayCurveAdvanced
         {
           double half_width_y = Math.Max(m_vm.YMidSize * 0.5, MinHalfWidth);
           double half_width_z = Math.Max(m_vm.ZMidSize * 0.5, MinHalfWidth);
-          Vector3d width_cond_y = YDir(xform);
-          Vector3d width_cond_z = ZDir(xform);
+          Vector3d width_dir_y = YDir(xform);
+          Vector3d width_dir_z = ZDir(xform);
           Vector3d diagonal_axis;
           double diagonal_raw_norm;
           double gap_half;
-          diagonal_axis = width_cond_y * half_width_y + width_cond_z * half_width_z;
+          diagonal_axis = width_dir_y * half_width_y + width_dir_z * half_width_z;
           diagonal_raw_norm = diagonal_axis.Length;
           // A zero-length diagonal cannot be unitized, so the frame's Y direction is used instead.
           if (!diagonal_axis.Unitize())
           {
-            diagonal_axis = width_cond_y;
+            diagonal_axis = width_dir_y;
           }
 
           gap_half = has_gap
@@ -177,16 +177,16 @@ namespace Commands.Commands.ArrayCurveAdvanced
             GetXyzSizes(out scale_x, out scale_y, out scale_z);
             double drag_half_width_y = Math.Max(scale_y * 0.5, MinHalfWidth);
             double drag_half_width_z = Math.Max(scale_z * 0.5, MinHalfWidth);
-            Vector3d width_cond_y = YDir(m_drag_frame);
-            Vector3d width_cond_z = ZDir(m_drag_frame);
+            Vector3d width_dir_y = YDir(m_drag_frame);
+            Vector3d width_dir_z = ZDir(m_drag_frame);
             Vector3d diagonal_axis;
             double diagonal_raw_norm;
-            diagonal_axis = width_cond_y * drag_half_width_y +
-              width_cond_z * drag_half_width_z;
+            diagonal_axis = width_dir_y * drag_half_width_y +
+              width_dir_z * drag_half_width_z;
             diagonal_raw_norm = diagonal_axis.Length;
             if (!diagonal_axis.Unitize())
             {
-              diagonal_axis = width_cond_y;
+              diagonal_axis = width_dir_y;
             }
 
             m_drag_axis = diagonal_axis;
