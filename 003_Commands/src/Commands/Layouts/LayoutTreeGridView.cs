@@ -621,13 +621,13 @@ namespace Commands.Commands.Layouts
                 var selItems = SelectedItems.ToList();
                 selItems.Add(page);
 
-                var smin = vm.SelectedPageView.ToList();
+                var rows = vm.SelectedPageView.ToList();
                 SelectedItem = page;
-                smin.Add(SelectedRow);
+                rows.Add(SelectedRow);
                 var sel = new List<int>();
                 // Selects every row from the lowest to the highest selected index, for example
                 // rows 2 to 5 when 2 and 5 are selected. The clicked row is always part of the range.
-                for (int i = smin.Min(); i <= smin.Max(); i++)
+                for (int i = rows.Min(); i <= rows.Max(); i++)
                   sel.Add(i);
 
                 SelectedRows = sel;
@@ -820,9 +820,8 @@ namespace Commands.Commands.Layouts
           if (args.Data.Contains(DragObjectType))
           {
             var vm = ViewModel;
-            // Holding Ctrl asks for insertion instead of a move into the target.
-            bool insert = Keyboard.Modifiers.HasFlag(Keys.Control);
-            var result = vm.CanDropSelectedItems(di, insert, out string formatDesc);
+            bool copyItems = Keyboard.Modifiers.HasFlag(Keys.Control);
+            var result = vm.CanDropSelectedItems(di, copyItems, out string formatDesc);
 
             // Only if we really are drop capable do we create the formatted object to send back to the control
             // so that it can determine where on the grid we are currently pointing and it's modified effect state.
@@ -868,10 +867,10 @@ namespace Commands.Commands.Layouts
           // Can only handle drops of things we are dragging
           if (args.Data.Contains(DragObjectType))
           {
-            bool insert = Keyboard.Modifiers.HasFlag(Keys.Control);
+            bool copyItems = Keyboard.Modifiers.HasFlag(Keys.Control);
             var vm = ViewModel;
 
-            vm?.DropSelectedItems(di, insert);
+            vm?.DropSelectedItems(di, copyItems);
           }
         }
 
