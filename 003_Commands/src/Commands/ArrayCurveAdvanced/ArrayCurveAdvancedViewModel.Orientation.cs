@@ -140,13 +140,13 @@ namespace Commands.Commands.ArrayCurveAdvanced
             double minSize = m_min_value;
             if (Document != null)
             {
-                double doc = Document.ModelAbsoluteTolerance;
-                if (RhinoMath.IsValidDouble(doc))
+                double modelTol = Document.ModelAbsoluteTolerance;
+                if (RhinoMath.IsValidDouble(modelTol))
                 {
                     // The size floor is the larger of the model tolerance and ten times zero
                     // tolerance. It only ever raises m_min_value, so no axis can shrink to a size
                     // the document cannot resolve.
-                    double axisFloor = Math.Max(doc, RhinoMath.ZeroTolerance * 10.0);
+                    double axisFloor = Math.Max(modelTol, RhinoMath.ZeroTolerance * 10.0);
                     if (axisFloor > minSize)
                     {
                         minSize = axisFloor;
