@@ -87,11 +87,11 @@ namespace Commands.Commands.ArrayCurveAdvanced
             Vector3d u = new Vector3d(m_drag_transform.M01, m_drag_transform.M11, m_drag_transform.M21);
             if (!u.Unitize()) u = Vector3d.YAxis;
 
-            Vector3d w_backup = new Vector3d(m_drag_transform.M02, m_drag_transform.M12, m_drag_transform.M22);
-            if (!w_backup.Unitize()) w_backup = Vector3d.ZAxis;
+            Vector3d w = new Vector3d(m_drag_transform.M02, m_drag_transform.M12, m_drag_transform.M22);
+            if (!w.Unitize()) w = Vector3d.ZAxis;
 
             // Use the true corner direction so the grip is centered with the overlay.
-            Vector3d cornerVec = u * hy + w_backup * hz;
+            Vector3d cornerVec = u * hy + w * hz;
             double cornerLen = cornerVec.Length;
             // A degenerate corner vector falls back to the local Y direction. In that case
             // cornerLen is near zero and the ratio below falls back to 1.
@@ -324,12 +324,12 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
         // The larger of the two locations is used, so swapping start and end still gives the end
         // frame. It is clamped to the curve domain.
-        double t0 = Math.Max(p.StartLocation, p.EndLocation);
+        double tEnd = Math.Max(p.StartLocation, p.EndLocation);
         var baseDomain = m_vm.TargetCurve.Domain;
-        if (t0 < baseDomain.T0) t0 = baseDomain.T0;
-        if (t0 > baseDomain.T1) t0 = baseDomain.T1;
+        if (tEnd < baseDomain.T0) tEnd = baseDomain.T0;
+        if (tEnd > baseDomain.T1) tEnd = baseDomain.T1;
 
-        return ArrayCurveAdvanced.TryGetPlacementFrame(m_vm.TargetCurve, t0, p, out tf);
+        return ArrayCurveAdvanced.TryGetPlacementFrame(m_vm.TargetCurve, tEnd, p, out tf);
       }
 
       private bool TryFindLatchedTransform(out Transform tf)
