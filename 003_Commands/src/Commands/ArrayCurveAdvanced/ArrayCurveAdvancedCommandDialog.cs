@@ -160,7 +160,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
       var icon_blocks = Resources.Assets.Rhino.Eto.Icons.TryGet(Resources.ResourceIds.BlockSvg, icon_size);
       var icon_bottom = Resources.Assets.Rhino.Eto.Icons.TryGet(Resources.ResourceIds.AlignAndDistributeAlignBottomSvg, icon_size);
       var icon_center = Resources.Assets.Rhino.Eto.Icons.TryGet(Resources.ResourceIds.AlignAndDistributeAlignHorizontalCentersSvg, icon_size);
-      var icon_middle = Resources.Assets.Rhino.Eto.Icons.TryGet(Resources.ResourceIds.AlignAndDistributeAlignTopSvg, icon_size);
+      var icon_top = Resources.Assets.Rhino.Eto.Icons.TryGet(Resources.ResourceIds.AlignAndDistributeAlignTopSvg, icon_size);
       var icon_left = Resources.Assets.Rhino.Eto.Icons.TryGet(Resources.ResourceIds.AlignAndDistributeAlignLeftSvg, icon_size);
       var icon_right = Resources.Assets.Rhino.Eto.Icons.TryGet(Resources.ResourceIds.AlignAndDistributeAlignRightSvg, icon_size);
       var icon_align_min = Resources.Assets.Rhino.Eto.Icons.TryGet(Resources.ResourceIds.Svg_AlignObjectsSvg, icon_size);
@@ -704,9 +704,9 @@ namespace Commands.Commands.ArrayCurveAdvanced
       // Origin, 4 Stairlike, 5 Between. Reordering the items changes what each saved index means.
       var lii_item_types = new List<ImageListItem>(6) { lixt_item_type_curvature, lixt_item_type_world, lixt_item_type_object, lixt_item_type_origin, lixt_item_type_stairlike, lixt_item_type_align_line };
 
-      var dd_direction_mesthod = new DropDown();
-      dd_direction_mesthod.Items.AddRange(lii_item_types);
-      dd_direction_mesthod.BindDataContext(c => c.SelectedIndex, (ArrayCurveAdvancedViewModel m) => m.OrientationSelectedIndex);
+      var dd_direction_method = new DropDown();
+      dd_direction_method.Items.AddRange(lii_item_types);
+      dd_direction_method.BindDataContext(c => c.SelectedIndex, (ArrayCurveAdvancedViewModel m) => m.OrientationSelectedIndex);
 
       var btn_flip_direction = new Button
       {
@@ -723,7 +723,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
         Spacing = default_padding,
         Rows =
         {
-          new TableRow(new TableCell(dd_direction_mesthod, true), new TableCell(btn_pick_direction, false), new TableCell(btn_flip_direction, false)),
+          new TableRow(new TableCell(dd_direction_method, true), new TableCell(btn_pick_direction, false), new TableCell(btn_flip_direction, false)),
         },
       };
 
@@ -747,7 +747,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
 
       var lixt_align_top = new ImageListItem
       {
-        Image = icon_middle,
+        Image = icon_top,
         Text = Localization.LocalizeString(vertical_align_top, 2689),
       };
 
