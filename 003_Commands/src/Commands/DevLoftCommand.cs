@@ -71,10 +71,10 @@ namespace Commands.Commands
         // With no density kept from an earlier successful run, the density comes from the rail
         // with more control points: its point count divided by its order, plus 3. For example, 10
         // points at order 4 give 10 / 4 + 3 = 5.
-        int densiity = vm.Rail0.Points.Count > vm.Rail1.Points.Count ?
+        int density = vm.Rail0.Points.Count > vm.Rail1.Points.Count ?
           vm.Rail0.Points.Count / vm.Rail0.Order + 3 :
           vm.Rail1.Points.Count / vm.Rail1.Order + 3;
-        vm.RulingDensity = densiity;
+        vm.RulingDensity = density;
       }
       else
         vm.RulingDensity = m_ruling_density;
@@ -215,9 +215,9 @@ namespace Commands.Commands
       vm.Flip1 = flipped1;
 
       //density if fixed rulings
-      var desnity = vm.RulingDensity;
-      if (history.TryGetInt(c_density, out desnity)) 
-        vm.RulingDensity = desnity;
+      var density = vm.RulingDensity;
+      if (history.TryGetInt(c_density, out density)) 
+        vm.RulingDensity = density;
 
       // fixed rulings
       double[] fixed_params;
