@@ -180,19 +180,19 @@ namespace Commands.Commands.ArrayCurveAdvanced
             }
             // Axis-colored value stub — a 30° arc centered on the current grip angle, always
             // visible so the user can see the current value and grab it without first hovering.
-            var gripToCenterDir = gripOnProtractor - anchor;
-            if (!gripToCenterDir.Unitize())
-                gripToCenterDir = zeroDir;
+            var centerToGripDir = gripOnProtractor - anchor;
+            if (!centerToGripDir.Unitize())
+                centerToGripDir = zeroDir;
 
             const double arcHalfAngleRadDefault = 15.0 * Math.PI / 180.0;
-            var cardinalRot = gripToCenterDir;
+            var stubStartDir = centerToGripDir;
             // Rotating ±15° about the axis gives the stub ends. The arc runs end, grip, end, so it
             // is centred on the current value.
-            cardinalRot.Rotate(-arcHalfAngleRadDefault, axis);
-            var cardinalEndRot = gripToCenterDir;
-            cardinalEndRot.Rotate(arcHalfAngleRadDefault, axis);
+            stubStartDir.Rotate(-arcHalfAngleRadDefault, axis);
+            var stubEndDir = centerToGripDir;
+            stubEndDir.Rotate(arcHalfAngleRadDefault, axis);
             args.Display.DrawArc(
-                new Rhino.Geometry.Arc(anchor + cardinalRot * radius, gripOnProtractor, anchor + cardinalEndRot * radius),
+                new Rhino.Geometry.Arc(anchor + stubStartDir * radius, gripOnProtractor, anchor + stubEndDir * radius),
                 color, 2);
 
             if (dragging)
