@@ -504,16 +504,16 @@ namespace Commands.Commands.ArrayCurveAdvanced
                 }
 
                 double location = m_get_location();
-                double curveLength = curve.Domain.Length;
+                double domainLength = curve.Domain.Length;
 
                 // 1. Prominent Percentage
                 double percent = 0.0;
-                if (curveLength > RhinoMath.ZeroTolerance)
+                if (domainLength > RhinoMath.ZeroTolerance)
                 {
                     // The percentage comes from the curve parameter, not from arc length. With
                     // domain [0, 10] and location 2.5 it reads 25%, even if the curve is not
                     // evenly parameterized.
-                    percent = ((location - curve.Domain.Min) / curveLength) * 100.0;
+                    percent = ((location - curve.Domain.Min) / domainLength) * 100.0;
                 }
 
                 // 2. Inset (Distance from source curve to this point)
