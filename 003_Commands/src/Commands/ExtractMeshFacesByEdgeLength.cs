@@ -296,11 +296,11 @@ namespace Commands.Commands
 
         // The toggle's true value is the second label, "LongerThanEdgeLength", matching
         // m_greater_than being true.
-        var shorterThanEdgeLength = new OptionToggle(m_greater_than, Localization.LocalizeCommandOptionValue("ShorterThanEdgeLength", 568), Localization.LocalizeCommandOptionValue("LongerThanEdgeLength", 661));
+        var longerThanEdgeLength = new OptionToggle(m_greater_than, Localization.LocalizeCommandOptionValue("ShorterThanEdgeLength", 568), Localization.LocalizeCommandOptionValue("LongerThanEdgeLength", 661));
         if (CommandMode.Collapse == Mode)
-          gm.AddOptionToggle(Localization.LocalizeCommandOptionName("SelectEdges", 366), ref shorterThanEdgeLength);
+          gm.AddOptionToggle(Localization.LocalizeCommandOptionName("SelectEdges", 366), ref longerThanEdgeLength);
         else
-          gm.AddOptionToggle(Localization.LocalizeCommandOptionName("SelectFaces", 367), ref shorterThanEdgeLength);
+          gm.AddOptionToggle(Localization.LocalizeCommandOptionName("SelectFaces", 367), ref longerThanEdgeLength);
 
         // Lower limit 0 keeps negative lengths out; the unset upper value leaves no maximum.
         var edgeLength = new OptionDouble(m_edge_length, 0.0, RhinoMath.UnsetValue);
@@ -349,7 +349,7 @@ namespace Commands.Commands
           }
           // Applied after any option so toggle and number edits made in this pass reach the view
           // model; each setter triggers UpdateView.
-          GreaterThan = shorterThanEdgeLength.CurrentValue ? 1 : 0;
+          GreaterThan = longerThanEdgeLength.CurrentValue ? 1 : 0;
           EdgeLength = edgeLength.CurrentValue;
         }
         else if (drc == GetResult.Number)
