@@ -184,13 +184,11 @@ namespace Commands.Commands.FillSrf
           }
         }
       };
-      // This switch is bound to PerformRefinements and placed in the "Refine" row. The switch
-      // below is bound to TrimEnds and placed in the "Trim Ends" row.
-      var trimEndsSwitch = new ToggleSwitch() { DefaultState = ViewModel.PerformRefinements };
-      trimEndsSwitch.BindDataContext(tg => tg.IsOn, (FillSrfViewModel vm) => vm.PerformRefinements, DualBindingMode.OneWay);
+      var refineSwitch = new ToggleSwitch() { DefaultState = ViewModel.PerformRefinements };
+      refineSwitch.BindDataContext(tg => tg.IsOn, (FillSrfViewModel vm) => vm.PerformRefinements, DualBindingMode.OneWay);
 
-      var trimmedEdgesSwitch = new ToggleSwitch() { DefaultState = ViewModel.TrimEnds };
-      trimmedEdgesSwitch.BindDataContext(tg => tg.IsOn, (FillSrfViewModel vm) => vm.TrimEnds, DualBindingMode.OneWay);
+      var trimEndsSwitch = new ToggleSwitch() { DefaultState = ViewModel.TrimEnds };
+      trimEndsSwitch.BindDataContext(tg => tg.IsOn, (FillSrfViewModel vm) => vm.TrimEnds, DualBindingMode.OneWay);
 
       var degreeSlider = new Slider(this, false)
       {
@@ -325,8 +323,8 @@ namespace Commands.Commands.FillSrf
       optionsLayout.AddRow(LOC.STR("Stiffness"), stiffnessSlider);
       optionsLayout.AddRow(LOC.STR("Degree"), degreeSlider);
       optionsLayout.AddRow(LOC.STR("Domain"), domainComboBox);
-      optionsLayout.AddRow(LOC.STR("Trim Ends"), new TableLayout { Rows = { new TableRow(null, new TableCell(trimmedEdgesSwitch, false)) } });
-      optionsLayout.AddRow(LOC.STR("Refine"), new TableLayout { Rows = { new TableRow(null, new TableCell(trimEndsSwitch, false)) } });
+      optionsLayout.AddRow(LOC.STR("Trim Ends"), new TableLayout { Rows = { new TableRow(null, new TableCell(trimEndsSwitch, false)) } });
+      optionsLayout.AddRow(LOC.STR("Refine"), new TableLayout { Rows = { new TableRow(null, new TableCell(refineSwitch, false)) } });
       optionsLayout.AddRow(LOC.STR("Preview"), new TableLayout { Rows = { new TableRow(null, new TableCell(previewSwitch, false)) } });
       optionsLayout.EndVertical();
 
