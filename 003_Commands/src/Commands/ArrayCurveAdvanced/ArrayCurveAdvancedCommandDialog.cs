@@ -614,10 +614,10 @@ namespace Commands.Commands.ArrayCurveAdvanced
       // limits and decimals bound above to match.
       pbtn_spacing_mode.BindDataContext(c => c.Checked, (ArrayCurveAdvancedViewModel m) => m.SpacingMode);
 
-      var chk_box_rote_dist = new CheckBox { Text = Localization.LocalizeString("Box rotation spacing", 2676) };
+      var chk_box_rot_spacing = new CheckBox { Text = Localization.LocalizeString("Box rotation spacing", 2676) };
       // Bound to the same UseRotationSpacing property as chk_rot_spacing, so both checkboxes
       // always show the same state.
-      chk_box_rote_dist.BindDataContext(c => c.Checked, (ArrayCurveAdvancedViewModel m) => m.UseRotationSpacing);
+      chk_box_rot_spacing.BindDataContext(c => c.Checked, (ArrayCurveAdvancedViewModel m) => m.UseRotationSpacing);
 
       // fit min width of eto controls
       var control_width = 150;
@@ -637,7 +637,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
           new TableRow(new TableCell(countPanel, false), new TableCell(num_object_count, false), new TableCell(null, true)),
           new TableRow(new TableCell(spacingPanel, false), new TableCell(tbl_spacing_controls, false), new TableCell(null, true)),
           new TableRow(new TableCell(null, false), new TableCell(chk_relax_spacing, false), new TableCell(null, false)),
-          new TableRow(new TableCell(null, false), new TableCell(chk_box_rote_dist, false), new TableCell(null, false)),
+          new TableRow(new TableCell(null, false), new TableCell(chk_box_rot_spacing, false), new TableCell(null, false)),
         },
       };
 
