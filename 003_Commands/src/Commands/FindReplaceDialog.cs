@@ -139,13 +139,13 @@ namespace Commands.Commands
       var cb_locate = new Eto.Forms.CheckBox { Text = Localization.LocalizeString("Locate", 1306) };
       cb_locate.CheckedBinding.BindDataContext((FindReplaceVM m) => m.Locate);
       
-      // rb_zoom is created with rb_visibility as its group controller, so checking Pan unchecks
+      // rb_zoom is created with rb_pan as its group controller, so checking Pan unchecks
       // Zoom. The single CheckedChanged handler on rb_zoom therefore writes both states to
       // VM.Zoom.
-      var rb_visibility = new Eto.Forms.RadioButton { Text = Localization.LocalizeString("Pan", 1307), Checked = !vm.Zoom };
+      var rb_pan = new Eto.Forms.RadioButton { Text = Localization.LocalizeString("Pan", 1307), Checked = !vm.Zoom };
       // Pan and Zoom apply only while Locate is checked.
-      rb_visibility.BindDataContext(c => c.Enabled, (FindReplaceVM m) => m.Locate);
-      var rb_zoom = new Eto.Forms.RadioButton(rb_visibility) { Text = Localization.LocalizeString("Zoom", 1308), Checked = vm.Zoom };
+      rb_pan.BindDataContext(c => c.Enabled, (FindReplaceVM m) => m.Locate);
+      var rb_zoom = new Eto.Forms.RadioButton(rb_pan) { Text = Localization.LocalizeString("Zoom", 1308), Checked = vm.Zoom };
       rb_zoom.BindDataContext(c => c.Enabled, (FindReplaceVM m) => m.Locate);
       rb_zoom.CheckedChanged += (object sender, EventArgs args) =>
       {
@@ -153,7 +153,7 @@ namespace Commands.Commands
       };
       
       var size = RhinoLayout.Spacing(RhinoLayout.SpacingType.Small);
-      var s_radios = new StackLayout { Orientation = Orientation.Horizontal, Spacing = size.Width, Padding = new Padding(20, 0, 0, 0), Items = { rb_visibility, rb_zoom } };
+      var s_radios = new StackLayout { Orientation = Orientation.Horizontal, Spacing = size.Width, Padding = new Padding(20, 0, 0, 0), Items = { rb_pan, rb_zoom } };
       var s_cb_options = new StackLayout { Spacing = size.Height, Items = { cb_case, cb_ww, cb_locate, s_radios } };
 
       var layout = new TableLayout();
