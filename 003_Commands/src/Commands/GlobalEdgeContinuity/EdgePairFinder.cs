@@ -67,8 +67,8 @@ internal sealed class EdgePairFinder(EvaluationSettingsProfile settings)
       Interval overlapA = Interval.Unset;
       var overlapBStart = RhinoMath.UnsetValue;
       var overlapBEnd = RhinoMath.UnsetValue;
-      double bMin = double.MaxValue;
-      double bMax = double.MinValue;
+      double aMin = double.MaxValue;
+      double aMax = double.MinValue;
       var overlapsB = new List<Interval>();
 
       for (var i = 0; i < ccx.Count; i++)
@@ -91,14 +91,14 @@ internal sealed class EdgePairFinder(EvaluationSettingsProfile settings)
           overlapBEnd = x.OverlapB.T1;
         }
 
-        if (overlapAi.T0 < bMin)
+        if (overlapAi.T0 < aMin)
         {
-          bMin = overlapAi.T0;
+          aMin = overlapAi.T0;
         }
 
-        if (overlapAi.T1 > bMax)
+        if (overlapAi.T1 > aMax)
         {
-          bMax = overlapAi.T1;
+          aMax = overlapAi.T1;
         }
 
         overlapsB.Add(overlapBi);
@@ -119,7 +119,7 @@ internal sealed class EdgePairFinder(EvaluationSettingsProfile settings)
       // rather than only the longest piece.
       if (edge.IsClosed)
       {
-        meas = bMax - bMin;
+        meas = aMax - aMin;
         Interval unionBBounds = CombinedOverlapOnB(overlapsB);
         overlapStart = unionBBounds.T0;
         overlapEnd = unionBBounds.T1;
