@@ -38,7 +38,7 @@ namespace Commands.Commands
             var basePoint = new Point3d(0, 0, 0);
             // Gap mode index into the option list: 0 = None, 1 = BBox, 2 = Manual. BBox is the
             // default.
-            var fit = 1;
+            var gapMode = 1;
             var go = new GetObject();
             go.SetCustomGeometryFilter(CustomGeometryFilter);
             go.SetCommandPrompt(LocalizeString("Select curves and text for linetype", 2266));
@@ -65,7 +65,7 @@ namespace Commands.Commands
                 LocalizeCommandOptionValue("None", 2482),
                 LocalizeCommandOptionValue("BBox", 2487),
                 LocalizeCommandOptionValue("Manual", 2520),
-            }, fit);
+            }, gapMode);
             var basePointOptionIndex = getOption.AddOption(LocalizeCommandOptionName("BasePoint", 2416));
             var manualGap = Line.Unset;
 
@@ -127,8 +127,8 @@ namespace Commands.Commands
                 {
                     // Only the list choice sets the mode. Leaving Manual without picking both
                     // points keeps manualGap unset.
-                    fit = getOption.Option().CurrentListOptionIndex;
-                    if (2 == fit)
+                    gapMode = getOption.Option().CurrentListOptionIndex;
+                    if (2 == gapMode)
                     {
                         var getLinetypeLength = new GetPoint();
                         getLinetypeLength.SetCommandPrompt(LocalizeString("First point", 2362));
@@ -187,7 +187,7 @@ namespace Commands.Commands
                 var textEntity = geometry as TextEntity;
                 if (curve != null || textEntity != null)
                 {
-                    if (1 == fit)
+                    if (1 == gapMode)
                     {
                         var bbox = geometry.GetBoundingBox(true);
                         // Measured in the same shifted frame as the shapes, although only the
@@ -222,8 +222,8 @@ namespace Commands.Commands
                     }
                 }
             }
-            if (1 == fit) linetype.ShapeGap = bboxInterval.Length;
-            if (2 == fit)
+            if (1 == gapMode) linetype.ShapeGap = bboxInterval.Length;
+            if (2 == gapMode)
             {
                 // The base point X is added to both ends, so it cancels out of the length. The gap
                 // is the X distance between the two picked points: picks at X -3 and 4 give 7.
