@@ -26,7 +26,7 @@ namespace Commands.Commands
                 .OfType<TextObject>().ToList();
 
             var texts = new List<TextObject>();
-            var sortTurns = false;
+            var sortTexts = false;
 
             var deleteInput = new OptionToggle(true, Localization.LocalizeCommandOptionValue("No", 3078),
                 Localization.LocalizeCommandOptionValue("Yes", 3080));
@@ -37,7 +37,7 @@ namespace Commands.Commands
             if (selectedText.Count >= 2)
             {
                 texts.AddRange(selectedText);
-                sortTurns = true;
+                sortTexts = true;
             }
             else
             {
@@ -107,7 +107,7 @@ namespace Commands.Commands
 
             // Only preselected texts are sorted; picked texts keep the order in which they were
             // picked.
-            if (sortTurns)
+            if (sortTexts)
             {
                 // Texts count as one row when their distance along the view's up axis is no more
                 // than half the tallest text height, e.g. heights 2 and 4 give a tolerance of 2.
