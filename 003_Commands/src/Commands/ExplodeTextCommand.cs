@@ -82,8 +82,8 @@ namespace Commands.Commands
       // Delete the input after explosion if requested.
       var deleteInput = optionDeleteInput.CurrentValue;
       var newIds = new List<System.Guid>();
-      var explodedBlockCount = 0;
-      var nonBlockCount = 0;
+      var explodedTextCount = 0;
+      var unexplodedTextCount = 0;
       var wasWrapped = false;
 
       foreach (var textObject in textObjects)
@@ -105,7 +105,7 @@ namespace Commands.Commands
           // Zero or one non-empty line is counted as not exploded, and the input is kept.
           if (lineEntries.Count < 2)
           {
-            nonBlockCount++;
+            unexplodedTextCount++;
             if (lineEntries.Count == 1 && textEntity.TextIsWrapped && VisualLineCount(LineText(textEntity, lineEntries[0].Runs), textHeight, lineFeed) > 1)
             {
               wasWrapped = true;
@@ -153,7 +153,7 @@ namespace Commands.Commands
               visualRow += lineRows;
               previousLineIndex = entry.Index;
             }
-            explodedBlockCount++;
+            explodedTextCount++;
             if (deleteInput)
             {
               // The input is deleted only when it was actually split.
@@ -173,27 +173,27 @@ namespace Commands.Commands
         }
       }
 
-      var selectedCount = explodedBlockCount + nonBlockCount;
+      var selectedCount = explodedTextCount + unexplodedTextCount;
       if (selectedCount == 1)
       {
-        RhinoApp.WriteLine(explodedBlockCount == 1
+        RhinoApp.WriteLine(explodedTextCount == 1
           ? string.Format(Localization.LocalizeString("Exploded the text annotation into {0} text annotations.", 4088), newIds.Count)
           : Localization.LocalizeString("The text annotation has no line breaks and was not exploded.", 4125));
       }
-      else if (nonBlockCount == 0)
+      else if (unexplodedTextCount == 0)
       {
-        RhinoApp.WriteLine(string.Format(Localization.LocalizeString("Exploded {0} text annotations into {1} text annotations.", 4129), explodedBlockCount, newIds.Count));
+        RhinoApp.WriteLine(string.Format(Localization.LocalizeString("Exploded {0} text annotations into {1} text annotations.", 4129), explodedTextCount, newIds.Count));
       }
-      else if (explodedBlockCount == 0)
+      else if (explodedTextCount == 0)
       {
-        RhinoApp.WriteLine(string.Format(Localization.LocalizeString("The {0} text annotations have no line breaks and were not exploded.", 4134), nonBlockCount));
+        RhinoApp.WriteLine(string.Format(Localization.LocalizeString("The {0} text annotations have no line breaks and were not exploded.", 4134), unexplodedTextCount));
       }
       else
       {
-        RhinoApp.WriteLine(string.Format(Localization.LocalizeString("Exploded {0} of {1} text annotations into {2} text annotations.", 4136), explodedBlockCount, selectedCount, newIds.Count));
-        RhinoApp.WriteLine(nonBlockCount == 1
+        RhinoApp.WriteLine(string.Format(Localization.LocalizeString("Exploded {0} of {1} text annotations into {2} text annotations.", 4136), explodedTextCount, selectedCount, newIds.Count));
+        RhinoApp.WriteLine(unexplodedTextCount == 1
           ? Localization.LocalizeString("The other one has no line breaks and was not exploded.", 4139)
-          : string.Format(Localization.LocalizeString("The other {0} have no line breaks and were not exploded.", 4140), nonBlockCount));
+          : string.Format(Localization.LocalizeString("The other {0} have no line breaks and were not exploded.", 4140), unexplodedTextCount));
       }
 
       if (wasWrapped)
