@@ -30,7 +30,7 @@ namespace Commands.Commands
 
     protected override Result RunCommand(RhinoDoc doc, RunMode mode)
     {
-      var lockHidden = new OptionToggle(false, Localization.LocalizeCommandOptionValue("No", 3624), Localization.LocalizeCommandOptionValue("Yes", 3625));
+      var hideLocked = new OptionToggle(false, Localization.LocalizeCommandOptionValue("No", 3624), Localization.LocalizeCommandOptionValue("Yes", 3625));
       var go = new GetObject();
       go.SetCommandPrompt(Localization.LocalizeString("Select objects to isolate", 248));
       go.GroupSelect = true;
@@ -47,7 +47,7 @@ namespace Commands.Commands
         go_confirm.SetCommandPrompt(Localization.LocalizeString("Press Enter when done", 3620));
         go_confirm.AcceptNothing(true);
 
-        go_confirm.AddOptionToggle(Localization.LocalizeCommandOptionName("HideLockedObjects", 3623), ref lockHidden);
+        go_confirm.AddOptionToggle(Localization.LocalizeCommandOptionName("HideLockedObjects", 3623), ref hideLocked);
 
         GetResult res;
         // Picking an option returns GetResult.Option, so loop until Enter or Cancel.
@@ -59,14 +59,13 @@ namespace Commands.Commands
           return Result.Cancel;
       }
 
-      // Despite the name, this holds the ids of the selected objects, which are kept visible.
-      var unselected_oids = new HashSet<Guid>();
+      var selected_oids = new HashSet<Guid>();
       for (int i = 0; i < go.ObjectCount; i++)
       {
         var obj_ref = go.Object(i);
         var rh_obj = obj_ref.Object();
         var oid = rh_obj.Attributes.ObjectId;
-        unselected_oids.Add(oid);
+        selected_oids.Add(oid);
       }
 
       var active_space = doc.ActiveSpace;
@@ -107,7 +106,7 @@ namespace Commands.Commands
 
         // Skip it if it is hidden or was selected.
         var oid = rh_obj.Attributes.ObjectId;
-        if (rh_obj.IsHidden || unselected_oids.Contains(oid))
+        if (rh_obj.IsHidden || selected_oids.Contains(oid))
           continue;
 
         if (Guid.Empty != layout_view_port_id && rh_obj.Attributes.ViewportId != layout_view_port_id)
@@ -123,7 +122,7 @@ namespace Commands.Commands
 
         if (rh_obj.IsLocked || unisolate_lock)
         {
-          if (lockHidden.CurrentValue)
+          if (hideLocked.CurrentValue)
           {
             if (rh_obj.IsLocked)
             {
