@@ -983,7 +983,7 @@ namespace Commands.Commands.Audit3dmFile
         float dpiScale = screen?.Scale ?? 1f;
 
         float borderMinSide = 8f / dpiScale;
-        float tileSpacing = 3f / dpiScale;
+        float gradientMinSide = 3f / dpiScale;
 
         int rectCount = Rectangles.Count;
 
@@ -1006,7 +1006,7 @@ namespace Commands.Commands.Audit3dmFile
 
           // Smaller rectangles get a flat fill, because a gradient does not show at that size. The
           // threshold is set in device-independent units by dividing by the screen scale.
-          if (rect.EffectiveMinSide >= tileSpacing)
+          if (rect.EffectiveMinSide >= gradientMinSide)
           {
             g.DrawImage(GradientBitmaps[rect.Color], rectangle);
           }
