@@ -384,9 +384,9 @@ namespace Commands.Commands
             int rail_index = curve.SegmentIndex(ct);
             double rail_t = curve.SegmentCurveParameter(ct);
 
-            double prn_scale = 1.0;
-            var on_vhp = gp.Point();
-            if (gp.View().ActiveViewport.GetWorldToScreenScale(on_vhp, out prn_scale))
+            double pixels_per_unit = 1.0;
+            var picked_pt = gp.Point();
+            if (gp.View().ActiveViewport.GetWorldToScreenScale(picked_pt, out pixels_per_unit))
             {
               var rail = rail_index == 0 ? vm.Rail0 : vm.Rail1;
               var pt = curve.PointAt(ct);
@@ -395,11 +395,11 @@ namespace Commands.Commands
               // clicked rail, that ruling is moved instead of a new one being added.
               if (rulings != null)
               {
-                var rsq = radius / prn_scale;
+                var pick_radius = radius / pixels_per_unit;
                 var count = rulings.Count();
                 for (int i = 0; i < count; i++)
                 {
-                  if (rail.PointAt(rail_index == 0 ? frulings[i].X : frulings[i].Y).DistanceTo(pt) < rsq)
+                  if (rail.PointAt(rail_index == 0 ? frulings[i].X : frulings[i].Y).DistanceTo(pt) < pick_radius)
                   {
                     modify_ruling = i;
                     ruling_rail = rail_index;
