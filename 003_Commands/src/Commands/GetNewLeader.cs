@@ -95,7 +95,7 @@ namespace Commands.Commands
           {
             history = new HistoryRecord(this, 2);
             Guid first_point_detail = Guid.Empty;
-            ObjRef arrow_ref = null;
+            ObjRef detail_ref = null;
             Point3d arrow_pt = Point3d.Origin;
             double t;
             Rhino.Geometry.Curve arrow_curve = first_point_ref.CurveParameter(out t);
@@ -112,11 +112,11 @@ namespace Commands.Commands
               var detail_rhobj = doc.Objects.Find(sn);
               first_point_detail = (detail_rhobj == null) ? Guid.Empty : detail_rhobj.Id;
             }
-            arrow_ref = new ObjRef(doc, first_point_detail);
+            detail_ref = new ObjRef(doc, first_point_detail);
             // Slot 100 holds the point on the picked object, 200 the detail reference and 201 the
             // detail id; ReplayHistory reads 100 and 201 back by the same numbers.
             bool rc3 = history.SetPoint3dOnObject(100, first_point_ref, arrow_pt);
-            if (rc3) rc3 = history.SetObjRef(200, arrow_ref);
+            if (rc3) rc3 = history.SetObjRef(200, detail_ref);
             if (rc3) rc3 = history.SetGuid(201, first_point_detail);
           }
 
@@ -183,13 +183,13 @@ namespace Commands.Commands
           HistoryRecord history = null;
           if (first_point_ref != null)
           {
-            var dim_section_marker = first_point_ref.InstanceDefinitionPart();
+            var idef_part = first_point_ref.InstanceDefinitionPart();
             // History is skipped for points picked on block definition geometry.
-            if (dim_section_marker == null || first_point_ref.Object().IsInstanceDefinitionGeometry == false)
+            if (idef_part == null || first_point_ref.Object().IsInstanceDefinitionGeometry == false)
             {
               history = new HistoryRecord(this, 2);
               Guid first_point_detail = Guid.Empty;
-              ObjRef arrow_ref = null;
+              ObjRef detail_ref = null;
               Point3d arrow_pt = Point3d.Origin;
               double t;
               Rhino.Geometry.Curve arrow_curve = first_point_ref.CurveParameter(out t);
@@ -204,9 +204,9 @@ namespace Commands.Commands
                 var detail_rhobj = doc.Objects.Find(sn);
                 first_point_detail = (detail_rhobj == null) ? Guid.Empty : detail_rhobj.Id;
               }
-              arrow_ref = new ObjRef(doc, first_point_detail);
+              detail_ref = new ObjRef(doc, first_point_detail);
               bool rc3 = history.SetPoint3dOnObject(100, first_point_ref, arrow_pt);
-              if (rc3) rc3 = history.SetObjRef(200, arrow_ref);
+              if (rc3) rc3 = history.SetObjRef(200, detail_ref);
               if (rc3) rc3 = history.SetGuid(201, first_point_detail);
             }
           }
