@@ -31,23 +31,23 @@ namespace Commands.Commands
 
             double depth = first.ClippingPlaneGeometry.PlaneDepth;
             bool enabled = first.ClippingPlaneGeometry.PlaneDepthEnabled;
-            bool testDepth = false;
-            bool testEnabled = false;
+            bool depthVaries = false;
+            bool enabledVaries = false;
             // Detects whether depth or enabled state differ across the selection so each option
             // can show as varying. Stops early once both are known to vary.
             foreach (var obj in objref)
             {
                 ClippingPlaneObject plane = obj.Object() as ClippingPlaneObject;
                 if (plane == null) continue;
-                if (!testDepth && !RhinoMath.EpsilonEquals(plane.ClippingPlaneGeometry.PlaneDepth, first.ClippingPlaneGeometry.PlaneDepth, RhinoMath.ZeroTolerance))
+                if (!depthVaries && !RhinoMath.EpsilonEquals(plane.ClippingPlaneGeometry.PlaneDepth, first.ClippingPlaneGeometry.PlaneDepth, RhinoMath.ZeroTolerance))
                 {
-                    testDepth = true;
+                    depthVaries = true;
                 }
-                if (!testEnabled && first.ClippingPlaneGeometry.PlaneDepthEnabled != plane.ClippingPlaneGeometry.PlaneDepthEnabled)
+                if (!enabledVaries && first.ClippingPlaneGeometry.PlaneDepthEnabled != plane.ClippingPlaneGeometry.PlaneDepthEnabled)
                 {
-                    testEnabled = true;
+                    enabledVaries = true;
                 }
-                if (testDepth && testEnabled)
+                if (depthVaries && enabledVaries)
                     break;
             }
 
@@ -70,9 +70,9 @@ namespace Commands.Commands
                 go.ClearCommandOptions();
 
                 int optDepth = go.AddOptionDouble(Localization.LocalizeString("Depth", 2514), ref optionDepth);
-                go.SetOptionVaries(optDepth, testDepth);
+                go.SetOptionVaries(optDepth, depthVaries);
                 int optEnabled = go.AddOptionToggle(Localization.LocalizeString("DepthEnabled", 2516), ref optionEnabled);
-                go.SetOptionVaries(optEnabled, testEnabled);
+                go.SetOptionVaries(optEnabled, enabledVaries);
 
                 var rc = go.Get();
                 // Any non-option result, including Enter or Escape, ends the loop, and changes
