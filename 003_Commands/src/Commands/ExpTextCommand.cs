@@ -322,8 +322,8 @@ namespace Commands.Commands
                             Interval domain = srf.Domain(1);
                             // This mirrors v across the middle of the domain. For a domain of
                             // [0,10] and v = 3, the mirrored value is 7.
-                            double v_min = domain.Max - v + domain.Min;
-                            m_c[2] = srf.IsoCurve(0, v_min);
+                            double v_mirror = domain.Max - v + domain.Min;
+                            m_c[2] = srf.IsoCurve(0, v_mirror);
                         }
                     }
                     if (m_direction == 1 || m_direction == 2)
@@ -335,8 +335,8 @@ namespace Commands.Commands
                             Interval domain = srf.Domain(0);
                             // This mirrors u the same way. For a domain of [2,6] and u = 3, the
                             // mirrored value is 5.
-                            double u_min = domain.Max - u + domain.Min;
-                            m_c[3] = srf.IsoCurve(1, u_min);
+                            double u_mirror = domain.Max - u + domain.Min;
+                            m_c[3] = srf.IsoCurve(1, u_mirror);
                         }
                     }
                 }
