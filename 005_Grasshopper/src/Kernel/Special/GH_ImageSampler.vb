@@ -673,10 +673,10 @@ Namespace Grasshopper.Kernel.Special
         data = File.ReadAllBytes(ImageFilePath)
         ' The file is identified by its SHA-256 digest cut to the first 16 bytes, which is exactly
         ' the size a Guid takes.
-        Dim md5 As Byte() = SHA256.Create().ComputeHash(data)
-        Array.Resize(md5, 16)
+        Dim digest As Byte() = SHA256.Create().ComputeHash(data)
+        Array.Resize(digest, 16)
 
-        Dim id As New Guid(md5)
+        Dim id As New Guid(digest)
         ' If the content matches the last successful load, no reload happens, so watcher events
         ' that leave the bytes unchanged cost only the hash.
         If (id = m_hash) Then Return
