@@ -116,8 +116,8 @@ Namespace Grasshopper.Kernel.Special
           capsule.m_radius2 = 8
           capsule.m_radius3 = 8
 
-          Dim params As GH_PaletteStyle = GH_CapsuleRenderEngine.GetImpliedStyle(GH_Palette.Normal, Selected, Owner.Locked, True)
-          capsule.RenderEngine.RenderBackground(graphics, canvas.Viewport.Zoom, params)
+          Dim style As GH_PaletteStyle = GH_CapsuleRenderEngine.GetImpliedStyle(GH_Palette.Normal, Selected, Owner.Locked, True)
+          capsule.RenderEngine.RenderBackground(graphics, canvas.Viewport.Zoom, style)
 
           Dim box0 As Rectangle = capsule.Box
           Dim box1 As Rectangle = capsule.Box
@@ -128,7 +128,7 @@ Namespace Grasshopper.Kernel.Special
           box1.X = box1.Right - box0.Width
           box1.Width = box0.Width
 
-          Dim brush As New SolidBrush(params.Edge)
+          Dim brush As New SolidBrush(style.Edge)
           ' Half discs in the edge colour: the left half starts at 90 degrees and the right half
           ' at -90. They are drawn before the outlines so the outline stays on top.
           graphics.FillPie(brush, box0, 90, 180)
@@ -136,10 +136,10 @@ Namespace Grasshopper.Kernel.Special
 
           brush.Dispose()
 
-          capsule.RenderEngine.RenderOutlines(graphics, canvas.Viewport.Zoom, params)
+          capsule.RenderEngine.RenderOutlines(graphics, canvas.Viewport.Zoom, style)
 
           If has_name Then
-            capsule.RenderEngine.RenderText(graphics, params.Text)
+            capsule.RenderEngine.RenderText(graphics, style.Text)
           End If
 
           capsule.Dispose()
