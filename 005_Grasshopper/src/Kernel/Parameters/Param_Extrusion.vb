@@ -45,8 +45,8 @@ Namespace Grasshopper.Kernel.Parameters
     ''' </summary>
     Protected Overrides Function PreferredCast(data As Object) As GH_Extrusion
       If TypeOf (data) Is Extrusion Then
-        Dim brep = TryCast(data, Extrusion)
-        Return New GH_Extrusion(brep)
+        Dim rhinoExtrusion = TryCast(data, Extrusion)
+        Return New GH_Extrusion(rhinoExtrusion)
       End If
 
       Return Nothing
