@@ -600,17 +600,17 @@ Namespace Grasshopper.Kernel.Parameters
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     Private Sub Menu_AppendConnectSource(sender As Object, e As EventArgs)
-      Dim fake_proxy = TryCast(TryCast(sender, ToolStripMenuItem)?.Tag, IGH_ObjectProxy)
-      If fake_proxy IsNot Nothing Then
+      Dim tool_proxy = TryCast(TryCast(sender, ToolStripMenuItem)?.Tag, IGH_ObjectProxy)
+      If tool_proxy IsNot Nothing Then
         Dim source_object As IGH_DocumentObject = Nothing
 
-        If fake_proxy.Guid = New Guid("{00027467-0D24-4fa7-B178-8DC0AC5F42EC}") Then
+        If tool_proxy.Guid = New Guid("{00027467-0D24-4fa7-B178-8DC0AC5F42EC}") Then
           ' The value list starts with an empty nickname, and the slider takes this parameter's
           ' Name.
           Dim source = New GH_ValueList() With {.NickName = String.Empty}
           PopulateValueList(source)
           source_object = source
-        ElseIf fake_proxy.Guid = New Guid("{57DA07BD-ECAB-415d-9D86-AF36D7073ABC}") Then
+        ElseIf tool_proxy.Guid = New Guid("{57DA07BD-ECAB-415d-9D86-AF36D7073ABC}") Then
           Dim source = New GH_NumberSlider() With {.NickName = Name}
           PopulateNumberSlider(source)
           source_object = source
