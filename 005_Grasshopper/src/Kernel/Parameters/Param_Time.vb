@@ -98,9 +98,9 @@ Namespace Grasshopper.Kernel.Parameters
           Me.PersistentData.Clear()
           Dim add_str = sender.Text
           If add_str.Length > 0 Then
-            Dim add_date = New GH_Time().EmitProxy()
+            Dim time_proxy = New GH_Time().EmitProxy()
             ' The parsed value lives on the proxy's owner and is copied into a new GH_Time.
-            If add_date.FromString(add_str) Then Me.PersistentData.Append(New GH_Time(CType(add_date.ProxyOwner, GH_Time).Value))
+            If time_proxy.FromString(add_str) Then Me.PersistentData.Append(New GH_Time(CType(time_proxy.ProxyOwner, GH_Time).Value))
           End If
           ' Raises a persistent-data change before expiring the solution.
           Me.OnObjectChanged(GH_ObjectEventType.PersistentData)
