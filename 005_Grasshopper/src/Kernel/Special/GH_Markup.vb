@@ -401,7 +401,7 @@ Namespace Grasshopper.Kernel.Special
             slider.Value = 0
             slider.Width = Global_Proc.UiAdjust(200)
             slider.BackColor = System.Drawing.SystemColors.Window
-            AddHandler slider.ValueChanged, AddressOf Me.TrackBack_ValueChanged
+            AddHandler slider.ValueChanged, AddressOf Me.TrackBar_ValueChanged
             Menu_AppendCustomItem(myTool.DropDown, slider, AddressOf Me.TrackBar_KeyDown, True, Global_Proc.UiAdjust(200), True)
 
             Menu_AppendColourPicker(Menu_AppendItem(menu, "Colour").DropDown, DirectCast(Attributes, GH_MarkupAttributes).Properties.Colour, AddressOf ColourPicker_ColourChanged)
@@ -516,7 +516,7 @@ Namespace Grasshopper.Kernel.Special
 
         Private m_ReductionManager As GH_PolylineReductionSetManager
 
-        Private Sub TrackBack_ValueChanged(ByVal sender As Object, ByVal e As EventArgs)
+        Private Sub TrackBar_ValueChanged(ByVal sender As Object, ByVal e As EventArgs)
             Dim bar As TrackBar = CType(sender, TrackBar)
             Dim value As Integer = bar.Value
 
