@@ -382,17 +382,17 @@ Namespace Grasshopper.Kernel.Special
       Dim fade As Integer = GH_Canvas.ZoomFadeMedium
       If (fade = 0) Then Return
 
-      Dim cx0 As Integer = Convert.ToInt32(100 * fade / 255)
-      Dim cx1 As Integer = Convert.ToInt32(50 * fade / 255)
-      Dim cx2 As Integer = Convert.ToInt32(200 * fade / 255)
+      Dim alpha0 As Integer = Convert.ToInt32(100 * fade / 255)
+      Dim alpha1 As Integer = Convert.ToInt32(50 * fade / 255)
+      Dim alpha2 As Integer = Convert.ToInt32(200 * fade / 255)
 
       Dim gripbox As RectangleF = DialGrip(box)
-      Dim lineargr As LinearGradientBrush = New LinearGradientBrush(gripbox, Color.FromArgb(cx0, Color.Black), Color.FromArgb(cx1, Color.White), LinearGradientMode.Vertical)
+      Dim lineargr As LinearGradientBrush = New LinearGradientBrush(gripbox, Color.FromArgb(alpha0, Color.Black), Color.FromArgb(alpha1, Color.White), LinearGradientMode.Vertical)
       lineargr.WrapMode = WrapMode.TileFlipXY
       graphics.FillEllipse(lineargr, gripbox)
       lineargr.Dispose()
 
-      Dim lineargf As LinearGradientBrush = New LinearGradientBrush(gripbox, Color.FromArgb(cx2, Color.Black), Color.FromArgb(0, Color.White), LinearGradientMode.Vertical)
+      Dim lineargf As LinearGradientBrush = New LinearGradientBrush(gripbox, Color.FromArgb(alpha2, Color.Black), Color.FromArgb(0, Color.White), LinearGradientMode.Vertical)
       lineargf.WrapMode = WrapMode.TileFlipXY
       Dim linearpn As Pen = New Pen(lineargf)
       graphics.DrawEllipse(linearpn, gripbox)
