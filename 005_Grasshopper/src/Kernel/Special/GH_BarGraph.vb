@@ -356,15 +356,15 @@ Namespace Grasshopper.Kernel.Special
       Get
         ' VolatileDataCount is the number reported as values in the description.
         Dim sources As Integer = SourceCount
-        Dim volatile_branches As Integer = VolatileDataCount
+        Dim value_count As Integer = VolatileDataCount
 
         Select Case (sources)
           Case 0
             Return [String].Format("Empty bar graph object")
           Case 1
-            Return [String].Format("{0} values inherited from 1 source…", volatile_branches) + Environment.NewLine + VolatileDataDescription()
+            Return [String].Format("{0} values inherited from 1 source…", value_count) + Environment.NewLine + VolatileDataDescription()
           Case Else
-            Return [String].Format("{0} values inherited from {1} sources…", volatile_branches, sources) + Environment.NewLine + VolatileDataDescription()
+            Return [String].Format("{0} values inherited from {1} sources…", value_count, sources) + Environment.NewLine + VolatileDataDescription()
         End Select
       End Get
     End Property
