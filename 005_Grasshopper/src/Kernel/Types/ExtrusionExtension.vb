@@ -138,8 +138,8 @@ foundDirection:
         nurbs = surface.ToNurbsSurface()
       End If
 
-      Dim crv0 As Plane = Plane.Unset
-      Dim crv1 As Plane = Plane.Unset
+      Dim plane0 As Plane = Plane.Unset
+      Dim plane1 As Plane = Plane.Unset
 
       For dir As Integer = 0 To 1
 
@@ -153,7 +153,7 @@ foundDirection:
         Dim rail1 As Curve = nurbs.IsoCurve(index, [domain].Max)
         ' Both end curves must be planar, with normals pointing the same way (IsParallelTo returns
         ' 1) to within 0.00017453 radians, about 0.01 degree.
-        If Not rail0.TryGetPlane(crv0) OrElse Not rail1.TryGetPlane(crv1) OrElse Not crv0.Normal.IsParallelTo(crv1.Normal, 0.00017453292519943296) = 1 Then
+        If Not rail0.TryGetPlane(plane0) OrElse Not rail1.TryGetPlane(plane1) OrElse Not plane0.Normal.IsParallelTo(plane1.Normal, 0.00017453292519943296) = 1 Then
           Continue For
         End If
 
@@ -161,7 +161,7 @@ foundDirection:
         Dim railCount As Integer = If((dir = 0), nurbs.Points.CountV, nurbs.Points.CountU)
 
         Dim railVector As Line = New Line(rail0.PointAtStart, rail1.PointAtStart)
-        Dim trans As Transform = Transform.ProjectAlong(crv0, railVector.Direction)
+        Dim trans As Transform = Transform.ProjectAlong(plane0, railVector.Direction)
 
         Dim mapsToOurselves As Boolean = True
         ' Each control point in a row, projected along the rail vector onto the first end plane,
@@ -243,15 +243,15 @@ foundDirection:
       ' Cache the planar faces of the brep.
       PF = brep.Faces.Select(Function(face) New PlanarBrepFace(face)).Where(Function(face) face.Plane.IsValid).OrderByDescending(Function(face) face.LoopArea).ToArray()
       For i As Integer = PF.Length - 1 To 0 Step -1
-        Dim normalV As Plane = PF(i).Plane
+        Dim facePlane As Plane = PF(i).Plane
         Dim loop1 As NurbsCurve = PF(i).Loop
         For j As Integer = i - 1 To 0 Step -1
           ' PF is sorted by area in descending order, so faces of equal area sit next to each
           ' other. The scan can stop at the first area that differs by more than 1e-6.
           If Not RhinoMath.EpsilonEquals(PF(i).LoopArea, PF(j).LoopArea, 0.000001) Then Exit For
-          Dim normalU As Vector3d = normalV.Normal
+          Dim faceNormal As Vector3d = facePlane.Normal
           ' Caps may face the same way or opposite ways, so both 1 and -1 are accepted.
-          If normalU.IsParallelTo(PF(j).Plane.Normal, 0.00017453292519943296) <> 0 Then
+          If faceNormal.IsParallelTo(PF(j).Plane.Normal, 0.00017453292519943296) <> 0 Then
             If loop1.Points.Count = PF(j).Loop.Points.Count Then
               ' The lower face index goes first, which makes that face the start cap.
               If PF(i).Face.FaceIndex < PF(j).Face.FaceIndex Then
