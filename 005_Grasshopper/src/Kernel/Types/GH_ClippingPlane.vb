@@ -620,8 +620,7 @@ Namespace Grasshopper.Kernel.Types
       ' The base text offset is the text gap plus the arrow size, which is the text height.
       Dim textOffset As Double = g + gh
 
-      ' The line runs across the first domain at the middle of the second, whatever the variable
-      ' names say.
+      ' The line runs across the first domain at the middle of the second.
       Dim ps_width_i As Rhino.Geometry.Interval = ps.Domain(0)
       Dim ps_height_i As Rhino.Geometry.Interval = ps.Domain(1)
       Dim minW As Double = ps_width_i.Min
