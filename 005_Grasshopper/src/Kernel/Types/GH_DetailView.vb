@@ -158,7 +158,7 @@ Namespace Grasshopper.Kernel.Types
     ''' </summary>
     Public Overrides Sub ClearCaches()
       MyBase.ClearCaches()
-      Dim gg As Boolean = IsReferencedGeometry
+      Dim isReferenced As Boolean = IsReferencedGeometry
     End Sub
     Public Overrides ReadOnly Property IsGeometryLoaded() As Boolean
       Get
