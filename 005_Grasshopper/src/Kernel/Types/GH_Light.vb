@@ -315,9 +315,9 @@ Namespace Grasshopper.Kernel.Types
         ' X axis is PerpendicularDirection, Y axis is Direction × PerpendicularDirection. For unit
         ' perpendicular vectors, the plane normal equals Direction. Example: Direction (0,0,-1),
         ' Perpendicular (1,0,0) gives Y (0,-1,0) and normal (0,0,-1).
-        Dim uy As New Vector3d(Me.Value.PerpendicularDirection)
-        Dim ux As Vector3d = Vector3d.CrossProduct(Me.Value.Direction, Me.Value.PerpendicularDirection)
-        Dim light_plane As New Plane(Me.Value.Location, uy, ux)
+        Dim ux As New Vector3d(Me.Value.PerpendicularDirection)
+        Dim uy As Vector3d = Vector3d.CrossProduct(Me.Value.Direction, Me.Value.PerpendicularDirection)
+        Dim light_plane As New Plane(Me.Value.Location, ux, uy)
         Dim ll As Object = New GH_Plane(light_plane)
         target = CType(ll, T)
         Return True
