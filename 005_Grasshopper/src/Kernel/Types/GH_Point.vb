@@ -441,11 +441,11 @@ Namespace Grasshopper.Kernel.Types
               Return False
             End If
 
-            Dim str() As Rhino.Geometry.Curve = brp.DuplicateEdgeCurves()
+            Dim edges() As Rhino.Geometry.Curve = brp.DuplicateEdgeCurves()
             ' An edge index at or past the edge count leaves crv as Nothing. In that case EvCurve
             ' is called with Nothing.
-            If ((Not str Is Nothing) AndAlso (Me.m_refdata.m_RefIndex < str.Length)) Then
-              crv = str(Me.m_refdata.m_RefIndex)
+            If ((Not edges Is Nothing) AndAlso (Me.m_refdata.m_RefIndex < edges.Length)) Then
+              crv = edges(Me.m_refdata.m_RefIndex)
             End If
           End If
 
@@ -510,10 +510,10 @@ Namespace Grasshopper.Kernel.Types
           If (ref.ObjectType = Rhino.DocObjects.ObjectType.Brep) Then
             ' DuplicateEdgeCurves builds new curves on every call, so edits to the result do not
             ' reach the brep.
-            Dim str() As Rhino.Geometry.Curve = DirectCast(ref.Geometry, Brep).DuplicateEdgeCurves()
+            Dim edges() As Rhino.Geometry.Curve = DirectCast(ref.Geometry, Brep).DuplicateEdgeCurves()
 
-            If ((Not str Is Nothing) AndAlso (Me.ReferenceIndex() < str.Length)) Then
-              Return str(Me.ReferenceIndex())
+            If ((Not edges Is Nothing) AndAlso (Me.ReferenceIndex() < edges.Length)) Then
+              Return edges(Me.ReferenceIndex())
             End If
           End If
       End Select
