@@ -54,12 +54,12 @@ Namespace Grasshopper.Kernel.Types
 
       Public Function CompareTo(other As uv) As Integer Implements IComparable(Of uv).CompareTo
 
-        Dim id As Integer = u.CompareTo(other.u)
-        If id = 0 Then
-          id = v.CompareTo(other.v)
+        Dim comparison As Integer = u.CompareTo(other.u)
+        If comparison = 0 Then
+          comparison = v.CompareTo(other.v)
         End If
 
-        Return id
+        Return comparison
 
       End Function
 
