@@ -736,9 +736,9 @@ Namespace Grasshopper.Kernel.Types
 #Region " IPreviewData "
 
     Public Overrides Sub DrawViewportWires(args As GH_PreviewWireArgs)
-      Dim length As Double = Nothing
+      Dim scale As Double = Nothing
       ' Without a usable screen scale, the charge is drawn as a plain X marker.
-      If Not args.Viewport.GetWorldToScreenScale(Location, length) OrElse length <= 0.0 Then
+      If Not args.Viewport.GetWorldToScreenScale(Location, scale) OrElse scale <= 0.0 Then
         args.Pipeline.DrawPoint(Location, PointStyle.X, 4, args.Color)
         Return
       End If
@@ -752,11 +752,11 @@ Namespace Grasshopper.Kernel.Types
       ' Circles lie in the near frustum plane so they face the camera.
       pl.Origin = Location
 
-      ' length is pixels per world unit, so these radii are 3, 6 and 12 pixels on screen. Example:
+      ' scale is pixels per world unit, so these radii are 3, 6 and 12 pixels on screen. Example:
       ' at 2 pixels per unit, s1 is 1.5 units.
-      Dim s1 As Double = (3.0 / length)
-      Dim s2 As Double = (6.0 / length)
-      Dim s3 As Double = (12.0 / length)
+      Dim s1 As Double = (3.0 / scale)
+      Dim s2 As Double = (6.0 / scale)
+      Dim s3 As Double = (12.0 / scale)
 
       args.Pipeline.DrawCircle(New Circle(pl, s1), args.Color, 2)
       args.Pipeline.DrawCircle(New Circle(pl, s2), args.Color, 2)
@@ -1115,15 +1115,15 @@ Namespace Grasshopper.Kernel.Types
 #Region " IPreviewData "
 
     Public Overrides Sub DrawViewportWires(args As GH_PreviewWireArgs)
-      Dim length0 As Double = Nothing
+      Dim scale0 As Double = Nothing
       ' Without a screen scale or near plane, only the bare segment is drawn.
-      If Not args.Viewport.GetWorldToScreenScale(Segment.From, length0) OrElse length0 <= 0.0 Then
+      If Not args.Viewport.GetWorldToScreenScale(Segment.From, scale0) OrElse scale0 <= 0.0 Then
         args.Pipeline.DrawLine(Segment, args.Color, 2)
         Return
       End If
 
-      Dim length1 As Double = Nothing
-      If Not args.Viewport.GetWorldToScreenScale(Segment.To, length1) OrElse length1 <= 0.0 Then
+      Dim scale1 As Double = Nothing
+      If Not args.Viewport.GetWorldToScreenScale(Segment.To, scale1) OrElse scale1 <= 0.0 Then
         args.Pipeline.DrawLine(Segment, args.Color, 2)
         Return
       End If
@@ -1137,11 +1137,11 @@ Namespace Grasshopper.Kernel.Types
       pl.Origin = Segment.From
       ' Each end uses its own screen scale, so both circles show about 3 pixels wide even under
       ' perspective.
-      Dim r0 As Double = 3.0 / length0
+      Dim r0 As Double = 3.0 / scale0
       args.Pipeline.DrawCircle(New Circle(pl, r0), args.Color, 2)
 
       pl.Origin = Segment.To
-      Dim r1 As Double = 3.0 / length1
+      Dim r1 As Double = 3.0 / scale1
       args.Pipeline.DrawCircle(New Circle(pl, r1), args.Color, 2)
 
       args.Pipeline.DrawLine(Segment, args.Color, 2)
