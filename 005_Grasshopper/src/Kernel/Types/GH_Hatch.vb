@@ -212,11 +212,11 @@ Namespace Grasshopper.Kernel.Types
         Dim scale As Double? = Me.m_pattern?.DisplayScale(Nothing)
         If Me.Value IsNot Nothing Then
           'Flush chache
-          Dim same_scale As Boolean? = If((scale.HasValue AndAlso Me.m_model_space_scale.HasValue), Not (Me.m_model_space_scale.Value = scale.Value), CType(Nothing, Boolean?))
-          ' same_scale is True only when both the cached and the current display scale exist and
+          Dim scale_changed As Boolean? = If((scale.HasValue AndAlso Me.m_model_space_scale.HasValue), Not (Me.m_model_space_scale.Value = scale.Value), CType(Nothing, Boolean?))
+          ' scale_changed is True only when both the cached and the current display scale exist and
           ' differ. If either is Nothing it stays Nothing and the existing wires are kept. Points
           ' and Lines share one cache, so reading either one rebuilds both.
-          If Me.m_lines Is Nothing OrElse same_scale.GetValueOrDefault() Then
+          If Me.m_lines Is Nothing OrElse scale_changed.GetValueOrDefault() Then
             'Create display geometry
             Me.m_model_space_scale = scale
 
@@ -233,10 +233,10 @@ Namespace Grasshopper.Kernel.Types
         Dim scale As Double? = Me.m_pattern?.DisplayScale(Nothing)
         If Me.Value IsNot Nothing Then
           'Flush chache
-          Dim same_scale As Boolean? = If((scale.HasValue AndAlso Me.m_model_space_scale.HasValue), Not (Me.m_model_space_scale.Value = scale.Value), CType(Nothing, Boolean?))
+          Dim scale_changed As Boolean? = If((scale.HasValue AndAlso Me.m_model_space_scale.HasValue), Not (Me.m_model_space_scale.Value = scale.Value), CType(Nothing, Boolean?))
           ' Same rule as in Points: wires are rebuilt when none exist yet, or when both scales
           ' exist and differ. The rebuild refreshes m_points as well.
-          If Me.m_lines Is Nothing OrElse same_scale.GetValueOrDefault() Then
+          If Me.m_lines Is Nothing OrElse scale_changed.GetValueOrDefault() Then
             'Create display geometry
             Me.m_model_space_scale = scale
 
