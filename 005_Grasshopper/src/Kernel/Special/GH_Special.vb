@@ -366,20 +366,20 @@ Namespace Grasshopper.Kernel.Special
       ' base widths sum to 104, DA = 32, and the boxes are 62, 56 and 82. When the texts are wider
       ' than the area, DA is negative and every box shrinks by the same amount.
       Dim base_length As New List(Of Double)
-      Dim colix As Integer = 0
+      Dim base_total As Integer = 0
       For i As Integer = 0 To cnt - 1
         Dim txt As String = m_tag(i)
         If String.IsNullOrEmpty(txt) Then
           base_length.Add(24)
-          colix += 24
+          base_total += 24
         Else
           Dim tw As Integer = GH_FontServer.StringWidth(txt, GH_FontServer.Standard)
           tw = Math.Max(tw, 24)
           base_length.Add(tw)
-          colix += tw
+          base_total += tw
         End If
       Next
-      Dim TA As Double = area.Width - colix
+      Dim TA As Double = area.Width - base_total
       Dim DA As Double = TA / CDbl(cnt)
 
       For i As Integer = 0 To base_length.Count - 1
