@@ -129,9 +129,9 @@ Namespace Grasshopper.Kernel.Special
       ' A flat range would make rng divide by zero. It is widened to two units around its
       ' midpoint, e.g. all values 3 give 2 to 4.
       If (min >= max) Then
-        Dim half As Double = 0.5 * (min + max)
-        min = half - 1.0
-        max = half + 1.0
+        Dim middle As Double = 0.5 * (min + max)
+        min = middle - 1.0
+        max = middle + 1.0
       End If
 
       Dim rng As Double = 1.0 / (max - min)
@@ -172,8 +172,8 @@ Namespace Grasshopper.Kernel.Special
       G.SetClip(rec)
 
       '' Display indicative graphs
-      Dim upper As New GraphEdges(graphs)
-      upper.RenderRegion(G, rec, Me.Owner.m_graphcolour)
+      Dim edges As New GraphEdges(graphs)
+      edges.RenderRegion(G, rec, Me.Owner.m_graphcolour)
       Dim graph_colour As Color = Color.FromArgb(GH_GraphicsUtil.BlendInteger(1.0, 10.0, 200, 50, graphs.Length), Color.Black)
       Dim graph_lineweight As Single = 1.0F
       Dim pen As New Drawing.Pen(graph_colour, graph_lineweight)
