@@ -434,10 +434,10 @@ Namespace Grasshopper.Kernel.Special
 
       Dim eyeA As PointF = New PointF(eyeBounds.Left + 1, eyeBounds.Top + 1)
       Dim eyeB As PointF = New PointF(eyeBounds.Right - 1, eyeBounds.Bottom - 1)
-      Dim leafBrushR As LinearGradientBrush = New LinearGradientBrush(eyeA, eyeB, Color.FromArgb(alpha, 255, 0, 0), Color.FromArgb(alpha, 150, 0, 0))
-      leafBrushR.WrapMode = WrapMode.TileFlipXY
-      graphics.FillEllipse(leafBrushR, eyeBounds)
-      leafBrushR.Dispose()
+      Dim cherryBrush As LinearGradientBrush = New LinearGradientBrush(eyeA, eyeB, Color.FromArgb(alpha, 255, 0, 0), Color.FromArgb(alpha, 150, 0, 0))
+      cherryBrush.WrapMode = WrapMode.TileFlipXY
+      graphics.FillEllipse(cherryBrush, eyeBounds)
+      cherryBrush.Dispose()
       Dim irisBrush As SolidBrush = New SolidBrush(Color.FromArgb(Convert.ToInt32(alpha * 0.5), 255, 255, 255))
       graphics.FillEllipse(irisBrush, irisBounds)
       irisBrush.Dispose()
