@@ -169,11 +169,11 @@ Namespace Grasshopper.Kernel.Special
       ' Moves the cluster so its centre lands on the centre of the wrapped objects. For example, a
       ' document box from 100 to 300 centres at 200, a cluster box from 0 to 50 centres at 25, so
       ' dX is 175.
-      Dim oldCenter As RectangleF = doc.BoundingBox(False)
-      Dim newCenter As RectangleF = Attributes.Bounds
+      Dim oldBounds As RectangleF = doc.BoundingBox(False)
+      Dim newBounds As RectangleF = Attributes.Bounds
 
-      Dim dX As Single = 0.5F * (oldCenter.Left + oldCenter.Right) - 0.5F * (newCenter.Left + newCenter.Right)
-      Dim dY As Single = 0.5F * (oldCenter.Top + oldCenter.Bottom) - 0.5F * (newCenter.Top + newCenter.Bottom)
+      Dim dX As Single = 0.5F * (oldBounds.Left + oldBounds.Right) - 0.5F * (newBounds.Left + newBounds.Right)
+      Dim dY As Single = 0.5F * (oldBounds.Top + oldBounds.Bottom) - 0.5F * (newBounds.Top + newBounds.Bottom)
       Attributes.Pivot += New SizeF(dX, dY)
       Attributes.ExpireLayout()
 
@@ -230,11 +230,11 @@ Namespace Grasshopper.Kernel.Special
       Attributes.ExpireLayout()
       Attributes.PerformLayout()
 
-      Dim oldCenter As RectangleF = doc.BoundingBox(True)
-      Dim newCenter As RectangleF = Attributes.Bounds
+      Dim oldBounds As RectangleF = doc.BoundingBox(True)
+      Dim newBounds As RectangleF = Attributes.Bounds
 
-      Dim dX As Single = 0.5F * (oldCenter.Left + oldCenter.Right) - 0.5F * (newCenter.Left + newCenter.Right)
-      Dim dY As Single = 0.5F * (oldCenter.Top + oldCenter.Bottom) - 0.5F * (newCenter.Top + newCenter.Bottom)
+      Dim dX As Single = 0.5F * (oldBounds.Left + oldBounds.Right) - 0.5F * (newBounds.Left + newBounds.Right)
+      Dim dY As Single = 0.5F * (oldBounds.Top + oldBounds.Bottom) - 0.5F * (newBounds.Top + newBounds.Bottom)
       Attributes.Pivot += New SizeF(dX, dY)
       Attributes.ExpireLayout()
 
@@ -489,12 +489,12 @@ Namespace Grasshopper.Kernel.Special
 
         Dim output_spec As New List(Of Double)
         For p = 0 To m_output_ids.Count - 1
-          Dim ip_guid As Guid = m_output_ids(p)
-          Dim ip As IGH_Param = Me.m_doc.FindParameter(ip_guid)
-          If ip Is Nothing Then
+          Dim op_guid As Guid = m_output_ids(p)
+          Dim op As IGH_Param = Me.m_doc.FindParameter(op_guid)
+          If op Is Nothing Then
             output_spec.Add(1.0E+200)
           Else
-            output_spec.Add(ip.Attributes.Pivot.Y)
+            output_spec.Add(op.Attributes.Pivot.Y)
           End If
         Next
         Params.SortOutput(output_spec.ToArray)
