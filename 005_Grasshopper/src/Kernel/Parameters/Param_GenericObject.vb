@@ -417,14 +417,14 @@ Public Class Param_GenericObject
 
 				For p = 0 To temp.PathCount - 1
 					Dim path = temp.Paths(p)
-					Dim str = temp.Branches(p)
+					Dim branch = temp.Branches(p)
 					data.EnsurePath(path)
 
-					For i = 0 To str.Count - 1
-						If (str(i) Is Nothing) Then
+					For i = 0 To branch.Count - 1
+						If (branch(i) Is Nothing) Then
 							data.Append(Nothing, path)
 						Else
-							Dim content = str(i).Value
+							Dim content = branch(i).Value
 							If (content Is Nothing OrElse content.Length = 0) Then
 								data.Append(Nothing, path)
 								Continue For
