@@ -462,13 +462,13 @@ Namespace Grasshopper.Kernel.Special
                 Continue For
               End If
 
-              Dim dist = 1.0
-              vp.GetWorldToScreenScale(pt, dist)
+              Dim scale = 1.0
+              vp.GetWorldToScreenScale(pt, scale)
 
-              dist /= dpi_scale
+              scale /= dpi_scale
               ' Eight pixels converted to world units. At 4 pixels per unit the label height is 2
               ' units.
-              Dim size = dot_size / dist
+              Dim size = dot_size / scale
               ' In a view looking along Z (within 0.1°) the dot is raised only by Double.Epsilon.
               ' Otherwise it is lifted 1.5 dot sizes toward +Z.
               pt.Z += (size * If(parallel, Double.Epsilon, 1.5))
