@@ -364,9 +364,9 @@ Namespace Grasshopper.Kernel.Parameters
             ' Named values whose Description is Nothing are skipped. The public AddNamedValue
             ' overload stores Nothing, so its entries never appear here; the other overload stores
             ' an empty string, and those entries are listed by key only.
-            Dim col_len = If(nv.Description?.Length, -1)
-            If (col_len = -1) Then Continue For
-            If (col_len = 0) Then
+            Dim description_length = If(nv.Description?.Length, -1)
+            If (description_length = -1) Then Continue For
+            If (description_length = 0) Then
               sb.AppendLine(String.Format("• {0}", nv.ToKeyValuePair(Me.AngleParameter, Me.UseDegrees).Key))
             Else
               sb.AppendLine(String.Format("• {0} - {1}", nv.ToKeyValuePair(Me.AngleParameter, Me.UseDegrees).Key, nv.Description))
@@ -829,10 +829,10 @@ Namespace Grasshopper.Kernel.Parameters
       Public Function ToKeyValuePair(ByVal angle As Boolean, ByVal degrees As Boolean) As KeyValuePair(Of String, (String, Double))
         Dim kvp = New KeyValuePair(Of String, (String, Double))(Me.Name, (Me.Value.ToString("R", CultureInfo.InvariantCulture), Me.Value))
         If (angle = True) Then
-          Dim false_value As Double = Double.NaN
+          Dim deviation As Double = Double.NaN
           If (degrees = True) Then
             'Try recalculating value to degrees.
-            Dim fraction = GH_Convert.ToRatio(Me.Value * 360, false_value, 3600UL)
+            Dim fraction = GH_Convert.ToRatio(Me.Value * 360, deviation, 3600UL)
             ' Zero and whole results are shown without a denominator.
             If (fraction.Item1 = 0.0 OrElse fraction.Item2 = 1.0) Then
               kvp = New KeyValuePair(Of String, (String, Double))(String.Format("{0}°", fraction.Item1), (String.Format("{0}", fraction.Item1), Me.Value * 360))
@@ -842,7 +842,7 @@ Namespace Grasshopper.Kernel.Parameters
 
           Else
             'Try recalculating value to radians.
-            Dim fraction = GH_Convert.ToRatio(Me.Value * 2, false_value, 3600UL)
+            Dim fraction = GH_Convert.ToRatio(Me.Value * 2, deviation, 3600UL)
             If (fraction.Item1 = 0.0 OrElse fraction.Item2 = 1.0) Then
               kvp = New KeyValuePair(Of String, (String, Double))(String.Format("{0} π㎭", fraction.Item1), (String.Format("{0}*Pi", fraction.Item1), Me.Value * (2 * Math.PI)))
             Else
