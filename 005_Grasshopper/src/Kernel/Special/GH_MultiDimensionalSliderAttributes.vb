@@ -320,10 +320,10 @@ Namespace Grasshopper.Kernel.Special
             GH_GraphicsUtil.Grid(G, m_2d.m_xy_plane, 10)
 
 
-            Dim N As New Pen(Color.Black, 1.0F)
-            N.DashPattern = New Single() {2.0F, 2.0F}
-            G.DrawRectangle(N, GH_Convert.ToRectangle(m_2d.m_xy_plane))
-            N.Dispose()
+            Dim dashPen As New Pen(Color.Black, 1.0F)
+            dashPen.DashPattern = New Single() {2.0F, 2.0F}
+            G.DrawRectangle(dashPen, GH_Convert.ToRectangle(m_2d.m_xy_plane))
+            dashPen.Dispose()
 
             Dim px As Single, py As Single
             EvaluateBox(m_2d.m_xy_plane, Owner.Value.X, Owner.Value.Y, px, py)
