@@ -221,7 +221,7 @@ Namespace Grasshopper.Kernel.Special
       Dim left As Integer = rec.Left
       Dim midd As Single = 0.5F * (rec.Top + rec.Bottom)
 
-      Dim above As New List(Of Integer)(100)
+      Dim ticks As New List(Of Integer)(100)
       Dim words As New List(Of String)(100)
       Dim wordboxes As New List(Of RectangleF)(100)
       Dim reg_fade As Integer = GH_Canvas.ZoomFadeLow
@@ -235,7 +235,7 @@ Namespace Grasshopper.Kernel.Special
         ' moves to its height.
         If lnt <> left Then
           path.AddLine(left, lnp, lnt, lnp)
-          above.Add(lnt)
+          ticks.Add(lnt)
 
           Dim word As String = Owner.Bars(i).m_count.ToString()
           Dim wordsize As SizeF = canvas.Graphics.MeasureString(word, GH_FontServer.ConsoleSmallAdjusted)
@@ -277,7 +277,7 @@ Namespace Grasshopper.Kernel.Special
         For i As Integer = 0 To words.Count - 1
           canvas.Graphics.DrawString(words(i), GH_FontServer.ConsoleSmallAdjusted, black, wordboxes(i), GH_TextRenderingConstants.CenterCenter)
         Next
-        For Each iter As Integer In above
+        For Each iter As Integer In ticks
           canvas.Graphics.DrawLine(tickPen, iter, rec.Bottom - 3, iter, rec.Bottom)
         Next
 
@@ -327,16 +327,16 @@ Namespace Grasshopper.Kernel.Special
       ' Min comes from the first bar and max from the last. The value is rounded to 4 decimals and
       ' shown with at least one decimal, so 3 shows as "3.0". Text longer than 10 characters falls
       ' back to plain ToString.
-      Dim min As String = String.Format("{0:0.0####}", Math.Round(Owner.Bars(0).m_min, 4))
-      If min.Length > 10 Then min = Math.Round(Owner.Bars(0).m_min, 4).ToString()
+      Dim label As String = String.Format("{0:0.0####}", Math.Round(Owner.Bars(0).m_min, 4))
+      If label.Length > 10 Then label = Math.Round(Owner.Bars(0).m_min, 4).ToString()
 
-      canvas.Graphics.DrawString(min, GH_FontServer.ConsoleSmallAdjusted, cblc, rec.Left, rec.Bottom + 2)
+      canvas.Graphics.DrawString(label, GH_FontServer.ConsoleSmallAdjusted, cblc, rec.Left, rec.Bottom + 2)
 
-      min = String.Format("{0:0.0####}", Math.Round(Owner.Bars(Owner.Bars.Count - 1).m_max, 4))
-      If min.Length > 10 Then min = Math.Round(Owner.Bars(Owner.Bars.Count - 1).m_max, 4).ToString()
+      label = String.Format("{0:0.0####}", Math.Round(Owner.Bars(Owner.Bars.Count - 1).m_max, 4))
+      If label.Length > 10 Then label = Math.Round(Owner.Bars(Owner.Bars.Count - 1).m_max, 4).ToString()
 
-      Dim bxs As SizeF = GH_FontServer.MeasureString(min, GH_FontServer.ConsoleSmallAdjusted)
-      canvas.Graphics.DrawString(min, GH_FontServer.ConsoleSmallAdjusted, cblc, rec.Right - bxs.Width, rec.Bottom + 2)
+      Dim bxs As SizeF = GH_FontServer.MeasureString(label, GH_FontServer.ConsoleSmallAdjusted)
+      canvas.Graphics.DrawString(label, GH_FontServer.ConsoleSmallAdjusted, cblc, rec.Right - bxs.Width, rec.Bottom + 2)
 
       cblc.Dispose()
       penc.Dispose()
