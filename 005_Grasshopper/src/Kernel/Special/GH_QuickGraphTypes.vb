@@ -154,15 +154,14 @@ Namespace Grasshopper.Kernel.Special
     'Single, continuous line through a series of (X, Y) points.
 
     Private ReadOnly _points() As PointF
-    Private ReadOnly _minimumNormalisedPoint As PointF
     Private ReadOnly _maximumNormalisedPoint As PointF
+    Private ReadOnly _minimumNormalisedPoint As PointF
 
     Private _reduction As GH_QuickGraphTrack
 
     ''' <summary>
-    ''' Strict comparisons keep the first point on ties. The field named maximum gets the point with
-    ''' the smallest Y, and the one named minimum gets the largest Y; for a flat track both hold the
-    ''' first point.
+    ''' Strict comparisons keep the first point on ties, so for a flat track both hold the first
+    ''' point.
     ''' </summary>
     Public Sub New(ByVal points() As PointF)
       _points = points
@@ -174,11 +173,11 @@ Namespace Grasshopper.Kernel.Special
         Dim pt As PointF = _points(i)
         If pt.Y < Ymin Then
           Ymin = pt.Y
-          _maximumNormalisedPoint = pt
+          _minimumNormalisedPoint = pt
         End If
         If pt.Y > Ymax Then
           Ymax = pt.Y
-          _minimumNormalisedPoint = pt
+          _maximumNormalisedPoint = pt
         End If
       Next
     End Sub
@@ -248,23 +247,23 @@ Namespace Grasshopper.Kernel.Special
       ' A single point gets no tags.
       If count = 0 Then Return
 
-      Dim v_min As Double = frame.EvaluateY(_minimumNormalisedPoint.Y)
       Dim v_max As Double = frame.EvaluateY(_maximumNormalisedPoint.Y)
+      Dim v_min As Double = frame.EvaluateY(_minimumNormalisedPoint.Y)
 
       ' Shows at least one and at most four decimals: 3 becomes "3.0" and 3.14159 becomes
       ' "3.1416".
-      Dim tag_min As String = String.Format("{0:0.0###}", v_min)
       Dim tag_max As String = String.Format("{0:0.0###}", v_max)
+      Dim tag_min As String = String.Format("{0:0.0###}", v_min)
 
       Dim font As Font = GH_FontServer.StandardAdjusted
 
-      Dim p_min As PointF = frame.Map(_minimumNormalisedPoint)
       Dim p_max As PointF = frame.Map(_maximumNormalisedPoint)
+      Dim p_min As PointF = frame.Map(_minimumNormalisedPoint)
 
-      GH_GraphicsUtil.RenderBalloonTag(graphics, tag_min, font, Color.White, Color.Black, p_min, frame.Frame)
+      GH_GraphicsUtil.RenderBalloonTag(graphics, tag_max, font, Color.White, Color.Black, p_max, frame.Frame)
       ' Skip the second tag when both extremes map to the same spot, as on a flat track.
-      If p_min <> p_max Then
-        GH_GraphicsUtil.RenderBalloonTag(graphics, tag_max, font, Color.White, Color.Black, p_max, frame.Frame)
+      If p_max <> p_min Then
+        GH_GraphicsUtil.RenderBalloonTag(graphics, tag_min, font, Color.White, Color.Black, p_min, frame.Frame)
       End If
     End Sub
     Public Function IsCoincident(ByVal point As PointF, ByVal frame As GH_QuickGraphFrame) As Boolean
