@@ -157,18 +157,18 @@ Namespace Grasshopper.Kernel.Parameters
     Protected Overrides Function Menu_CustomSingleValueItem() As ToolStripMenuItem
       Dim menu_item = New ToolStripMenuItem("Domain")
       Dim picker As New GH_Interval2DPicker
-      Dim list_value As UVInterval = New UVInterval(New Interval(0.0, 1.0), New Interval(0.0, 1.0))
+      Dim initial_value As UVInterval = New UVInterval(New Interval(0.0, 1.0), New Interval(0.0, 1.0))
 
       ' The picker shows the stored interval only when exactly one persistent item exists;
       ' otherwise it starts at the unit square.
       If Me.PersistentDataCount = 1 Then
         Dim data As GH_Interval2D = Me.PersistentData.FirstItem(False)
         If (Not data Is Nothing) Then
-          list_value = data.Value
+          initial_value = data.Value
         End If
       End If
 
-      picker.Interval = list_value
+      picker.Interval = initial_value
       picker.BackColor = SystemColors.Window
       AddHandler picker.IntervalChanged, New GH_Interval2DPicker.IntervalChangedEventHandler(AddressOf IntervalPicker_IntervalChanged)
       GH_DocumentObject.Menu_AppendCustomItem(menu_item.DropDown, picker, Nothing, True, 200, True)
