@@ -55,12 +55,12 @@ Namespace Grasshopper.Kernel.Parameters
 
           ' Seven rings at radii 6, 9, ..., 24 around the input grip, with alpha from BlendInteger
           ' over that range. Each pen is disposed right after use.
-          Dim thickness As Integer = 6
-          Do While thickness <= 24
-            Dim p As Pen = New Pen(Color.FromArgb(GH_GraphicsUtil.BlendInteger(6, 24, 100, 10, thickness), System.Drawing.Color.Black), 1.5)
-            graphics.DrawEllipse(p, InputGrip.X - thickness, InputGrip.Y - thickness, 2 * thickness, 2 * thickness)
+          Dim radius As Integer = 6
+          Do While radius <= 24
+            Dim p As Pen = New Pen(Color.FromArgb(GH_GraphicsUtil.BlendInteger(6, 24, 100, 10, radius), System.Drawing.Color.Black), 1.5)
+            graphics.DrawEllipse(p, InputGrip.X - radius, InputGrip.Y - radius, 2 * radius, 2 * radius)
             p.Dispose()
-            thickness += 3
+            radius += 3
           Loop
 
           ' Counts the wires actually drawn; the never mode draws none.
