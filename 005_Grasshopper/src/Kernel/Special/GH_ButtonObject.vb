@@ -254,16 +254,16 @@ Namespace Grasshopper.Kernel.Special
           G.DrawString("Button missing", GH_FontServer.StandardBold, brush, Me.TextBounds, GH_TextRenderingConstants.NearCenter)
           brush.Dispose()
         Else
-          Dim pressDown, pressUp As Color
+          Dim fillColour, borderColour As Color
           ' Fill and border use Rhino's pressed or normal paint colours, following the live
           ' ButtonDown state.
-          pressDown = RcpItem.RhinoColour(If(Owner.ButtonDown, Rhino.ApplicationSettings.PaintColor.PressedStart, Rhino.ApplicationSettings.PaintColor.NormalStart))
-          pressUp = RcpItem.RhinoColour(If(Owner.ButtonDown, Rhino.ApplicationSettings.PaintColor.PressedBorder, Rhino.ApplicationSettings.PaintColor.NormalBorder))
+          fillColour = RcpItem.RhinoColour(If(Owner.ButtonDown, Rhino.ApplicationSettings.PaintColor.PressedStart, Rhino.ApplicationSettings.PaintColor.NormalStart))
+          borderColour = RcpItem.RhinoColour(If(Owner.ButtonDown, Rhino.ApplicationSettings.PaintColor.PressedBorder, Rhino.ApplicationSettings.PaintColor.NormalBorder))
 
-          Dim Brush1 As New SolidBrush(pressDown)
+          Dim Brush1 As New SolidBrush(fillColour)
           G.FillRectangle(Brush1, Me.ClientBounds)
           Brush1.Dispose()
-          Dim Pen As New Pen(pressUp, 2.0F)
+          Dim Pen As New Pen(borderColour, 2.0F)
           G.DrawRectangle(Pen, Me.ClientBounds)
           Pen.Dispose()
 
