@@ -116,13 +116,13 @@ Namespace Grasshopper.Kernel.Special
       End Function
 
       Private Function CreateSineSegment(p0 As Point2d, p1 As Point2d) As Curve
-        Dim height As Double = 0.566177
+        Dim weight As Double = 0.566177
         Dim crv As New NurbsCurve(3, 4)
         ' Each inner control point sits at the mid X and copies one end's Y, so both ends leave
         ' horizontally.
         crv.Points.SetPoint(0, p0.X, p0.Y, 0, 1.0)
-        crv.Points.SetPoint(1, 0.5 * (p0.X + p1.X), p0.Y, 0, height)
-        crv.Points.SetPoint(2, 0.5 * (p0.X + p1.X), p1.Y, 0, height)
+        crv.Points.SetPoint(1, 0.5 * (p0.X + p1.X), p0.Y, 0, weight)
+        crv.Points.SetPoint(2, 0.5 * (p0.X + p1.X), p1.Y, 0, weight)
         crv.Points.SetPoint(3, p1.X, p1.Y, 0, 1.0)
         Return crv
       End Function
