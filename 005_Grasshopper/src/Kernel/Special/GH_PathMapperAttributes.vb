@@ -141,9 +141,9 @@ Namespace Grasshopper.Kernel.Special
             Dim sinterior As Rectangle = interior
             sinterior.Inflate(-4, -4)
 
-            ' mod_x is roughly the horizontal middle of the interior. It caps the source box when
+            ' middle_x is roughly the horizontal middle of the interior. It caps the source box when
             ' a row is too narrow.
-            Dim mod_x As Integer = interior.X + (sinterior.Width \ 2)
+            Dim middle_x As Integer = interior.X + (sinterior.Width \ 2)
             Dim row_y As Integer = sinterior.Y
 
             For Each lexer As Data.GH_LexerCombo In Me.Owner.Lexers
@@ -162,7 +162,7 @@ Namespace Grasshopper.Kernel.Special
               ' interior.X = 0, a source width of 70, a target width of 60 and a usable width of
               ' 100: the source box spans 4..45 and the target box spans 55..104.
               If ((sr.Width + tr.Width + 10) > sinterior.Width) Then
-                Dim t1 As Integer = Math.Min(sr.Right, mod_x - 5)
+                Dim t1 As Integer = Math.Min(sr.Right, middle_x - 5)
                 sr = Rectangle.FromLTRB(sr.X, sr.Y, Math.Max(tr.Left - 10, t1), sr.Bottom)
                 tr = Rectangle.FromLTRB(sr.Right + 10, tr.Y, tr.Right, tr.Bottom)
               End If
