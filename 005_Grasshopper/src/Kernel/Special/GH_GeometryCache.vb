@@ -344,14 +344,14 @@ Public Class GH_GeometryCache
 
                     ' The same id written on bake and parsed on pull. Path {0;2} with index 5
                     ' gives "{0;2}(5)".
-                    Dim ids As String = m_data.Path(p).ToString & "(" & i.ToString & ")"
+                    Dim key As String = m_data.Path(p).ToString & "(" & i.ToString & ")"
 
-                    If (table.ContainsKey(ids)) Then
+                    If (table.ContainsKey(key)) Then
                         Try
-                            If (Me.ReplaceGeometry(doc, table(ids), branch(i))) Then
+                            If (Me.ReplaceGeometry(doc, table(key), branch(i))) Then
                                 ' Clearing the slot keeps the replaced object from being deleted
                                 ' below.
-                                table(ids) = Nothing
+                                table(key) = Nothing
                                 Continue For
                             End If
                         Catch ex As Exception
@@ -363,7 +363,7 @@ Public Class GH_GeometryCache
                     Dim bad As IGH_BakeAwareData = TryCast(branch(i), IGH_BakeAwareData)
                     If (bad IsNot Nothing) Then
                         Dim att As New ObjectAttributes
-                        att.SetUserString(tag, ids)
+                        att.SetUserString(tag, key)
                         Dim id As Guid
                         bad.BakeGeometry(doc, att, id)
                     End If
