@@ -703,13 +703,13 @@ namespace IOComponents.Rhinoceros.Drafting
                 // back to 50.
                 double focalLength = Math.Abs(lensLength ?? 50.0);
                 // Field of view from the lens length over a 24 by 36 frame. For example, at 50 mm
-                // the horizontal angle is 2*atan(0.24), about 0.471 rad, and the vertical angle is
+                // the vertical angle is 2*atan(0.24), about 0.471 rad, and the horizontal angle is
                 // 2*atan(0.36).
-                double horizontalFOV = 2 * Math.Atan(24 / (2 * focalLength));
-                double verticalFOV = 2 * Math.Atan(36 / (2 * focalLength));
+                double verticalFOV = 2 * Math.Atan(24 / (2 * focalLength));
+                double horizontalFOV = 2 * Math.Atan(36 / (2 * focalLength));
 
-                double nr = clipV.Length / 2.0 / Math.Tan(horizontalFOV / 2.0);
-                double p = clipU.Length / 2.0 / Math.Tan(verticalFOV / 2.0);
+                double nr = clipV.Length / 2.0 / Math.Tan(verticalFOV / 2.0);
+                double p = clipU.Length / 2.0 / Math.Tan(horizontalFOV / 2.0);
 
                 // Camera distance at which the whole clip rectangle fits in both directions. For
                 // example, a 10 by 10 rectangle at 50 mm gives nr = 5/0.24 ≈ 20.83 and p = 5/0.36
