@@ -694,14 +694,14 @@ namespace IOComponents.Rhinoceros.Display
                 if (!is_render_viewport && HasOpaqueMeshes)
                 {
 
-                    var arg_back_faces = new GH_PreviewMeshArgs(args, false, false, null);
+                    var arg_opaque_meshes = new GH_PreviewMeshArgs(args, false, false, null);
 
                     foreach (var item in OpaqueMeshes)
                     {
                         if (item.DisplayMaterial != null && viewport.IsVisible(item.ClippingBox))
                         {
-                            arg_back_faces.Material = item.DisplayMaterial;
-                            item.DrawViewportMeshes(arg_back_faces);
+                            arg_opaque_meshes.Material = item.DisplayMaterial;
+                            item.DrawViewportMeshes(arg_opaque_meshes);
                         }
                     }
                 }
