@@ -423,13 +423,13 @@ namespace IOComponents.Rhinoceros.Query
       if (groupIndices != null && (groupFilter.Length == 0 != groupParam.Negate)) groupIndices.Add(-1);
       if (groupIndices != null && groupIndices.Count == 0) return;
 
-      // A layout without an id is looked up by page name; with an id, by view id. viewportName
+      // A layout without an id is looked up by page name; with an id, by view id. viewport
       // then holds the page's main viewport.
       var           view = layout == null ? null : layout.Id == null ? document.Views.FirstOrDefault(x => x is RhinoPageView page && page.PageName == layout.Path) : document.Views.Find(layout.Id.Value);
-      var   viewportName = view?.MainViewport;
+      var       viewport = view?.MainViewport;
 
       // A layout was requested but no matching page view exists, so nothing is listed.
-      if (layout != null && viewportName == null) return;
+      if (layout != null && viewport == null) return;
 
       var visibilityFilter = new ObjectEnumeratorSettings
       {
@@ -444,7 +444,7 @@ namespace IOComponents.Rhinoceros.Query
         IncludeGrips       = false,
         IncludePhantoms    = false,
         SpaceFilter        = layout == null ? ActiveSpace.ModelSpace : ActiveSpace.PageSpace,
-        ViewportFilter     = viewportName,
+        ViewportFilter     = viewport,
         SelectedObjectsFilter = exludeUnselected ?? false,
         SubObjectSelected  = false
       };
