@@ -546,8 +546,8 @@ namespace IOComponents.Rhinoceros.Baker
 
             foreach (var bundle in data)
             {
-                var component = bundle[(Int32)ContentType.Linetypes].Values.SelectMany(x => x.OfType<Linetype>()).Where(DeleteTransient);
-                Document.Linetypes.Delete(component.Select(x => x.Index), true);
+                var linetypes = bundle[(Int32)ContentType.Linetypes].Values.SelectMany(x => x.OfType<Linetype>()).Where(DeleteTransient);
+                Document.Linetypes.Delete(linetypes.Select(x => x.Index), true);
             }
 
             foreach (var bundle in data)
@@ -558,8 +558,8 @@ namespace IOComponents.Rhinoceros.Baker
             {
                 // Distinct prevents deleting the same material index twice. A material is only
                 // removed when its UseCount is not above zero.
-                var objects = bundle[(Int32)ContentType.Materials].Values.SelectMany(x => x.OfType<Material>()).Concat(materials).Where(x => DeleteTransient(x) && !(x.UseCount > 0)).Select(x => x.Index).Distinct();
-                foreach (var index in objects)
+                var indices = bundle[(Int32)ContentType.Materials].Values.SelectMany(x => x.OfType<Material>()).Concat(materials).Where(x => DeleteTransient(x) && !(x.UseCount > 0)).Select(x => x.Index).Distinct();
+                foreach (var index in indices)
                     Document.Materials.DeleteAt(index);
             }
 
@@ -578,13 +578,13 @@ namespace IOComponents.Rhinoceros.Baker
             // Views and layouts are closed instead of deleted, unless their main viewport id was
             // kept this solution.
             foreach (var bundle in data)
-                foreach (var renderContent in bundle[(Int32)ContentType.Viewports].Values.SelectMany(x => x.OfType<RhinoView>()))
-                    if (!active.Contains(renderContent.MainViewport.Id))
-                        renderContent.Close();
+                foreach (var view in bundle[(Int32)ContentType.Viewports].Values.SelectMany(x => x.OfType<RhinoView>()))
+                    if (!active.Contains(view.MainViewport.Id))
+                        view.Close();
             foreach (var bundle in data)
-                foreach (var renderContent in bundle[(Int32)ContentType.Layouts].Values.SelectMany(x => x.OfType<RhinoPageView>()))
-                    if (!active.Contains(renderContent.MainViewport.Id))
-                        renderContent.Close();
+                foreach (var page in bundle[(Int32)ContentType.Layouts].Values.SelectMany(x => x.OfType<RhinoPageView>()))
+                    if (!active.Contains(page.MainViewport.Id))
+                        page.Close();
         }
 
         public override void CreateAttributes()
