@@ -363,7 +363,7 @@ namespace IOComponents.Rhinoceros.Baker
                                 // type's stream. The n-th such object reuses the n-th object
                                 // stored previously. Items that already have an id get
                                 // Int32.MaxValue, which never matches a stored slot.
-                                var sourceId = item.ContentId == null ? root != null ? root.ContentIndex[(Int32)type]++ : Int32.MaxValue : Int32.MaxValue;
+                                var sourceIndex = item.ContentId == null ? root != null ? root.ContentIndex[(Int32)type]++ : Int32.MaxValue : Int32.MaxValue;
                                 // false skips pushing. null pushes with Find permission only, so
                                 // existing content is looked up but nothing is added or modified.
                                 // true uses the configured permissions.
@@ -372,7 +372,7 @@ namespace IOComponents.Rhinoceros.Baker
                                     // In Update mode, the id of the object stored at this slot is
                                     // passed as the target ObjectId, so the push modifies that
                                     // object instead of adding a new one.
-                                    var bookmark = stream != null && type == ContentType.Objects && sourceId < stream.Count ? ((RhinoObject)stream[sourceId]).Id : Guid.Empty;
+                                    var bookmark = stream != null && type == ContentType.Objects && sourceIndex < stream.Count ? ((RhinoObject)stream[sourceIndex]).Id : Guid.Empty;
 
                                     var context = ((PushContentContext)(result == true ? Permissions : PushContentPermissions.Find)).Content(_ActiveObjectMap, Source, Mode == TrackingMode.Update ? ModelContentEnabler.TrackInfo.Parse(root.TrakingId) : ModelContentEnabler.TrackInfo.Empty, authority, document, PushContentContext.CreateObjectAttributes(Mode == TrackingMode.Update ? bookmark : Guid.Empty));
                                     if (item.PushContent(context, out var runtimeId))
