@@ -378,8 +378,8 @@ namespace IOComponents.ContentViewers
           new { Name = "SE", Projection = IsometricCamera.SENW },
           new { Name = "SW", Projection = IsometricCamera.SWNE }
         };
-        foreach (var name in isometrics)
-          GH_DocumentObject.Menu_AppendItem(iso.DropDown, name.Name, (s, e) => SetView(name.Projection));
+        foreach (var isometric in isometrics)
+          GH_DocumentObject.Menu_AppendItem(iso.DropDown, isometric.Name, (s, e) => SetView(isometric.Projection));
 
         var dm = GH_DocumentObject.Menu_AppendItem(menu, "Display Mode");
         // Realtime modes are left out, matching the substitution made in the constructor.
