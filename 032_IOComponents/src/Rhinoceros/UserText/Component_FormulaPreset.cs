@@ -94,13 +94,11 @@ namespace IOComponents.Rhinoceros.UserText
                 {
                     twin.NickName = twin.Name;
                 }
-                // The pattern variables are crossed: num_twin is the source and num is the new
-                // twin. The assignment therefore copies the angle settings from the source onto
-                // the twin.
-                if (param is Param_Number num_twin && twin is Param_Number num)
+                // The assignment copies the angle settings from the source onto the twin.
+                if (param is Param_Number num && twin is Param_Number num_twin)
                 {
-                    num.AngleParameter = num_twin.AngleParameter;
-                    num.UseDegrees = num_twin.UseDegrees;
+                    num_twin.AngleParameter = num.AngleParameter;
+                    num_twin.UseDegrees = num.UseDegrees;
                 }
 
                 return twin;
