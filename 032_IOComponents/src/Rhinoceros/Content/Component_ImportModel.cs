@@ -325,18 +325,17 @@ namespace IOComponents.Rhinoceros.Content
         var modelPlane = new Plane(newDoc.ModelBasePoint, Vector3d.XAxis, Vector3d.YAxis);
         var activePlane = new Plane(currentDoc?.ModelBasepoint ?? Point3d.Origin, Vector3d.XAxis, Vector3d.YAxis);
         var modelToWorld = Transform.PlaneToPlane(modelPlane, activePlane);
-        // A custom unit system takes precedence over the named unit system. Both branches yield
-        // meters per unit, despite the variable names.
-        if (!newDoc.GetCustomUnitSystem(true, out string _, out double oldModelPerMeter))
-          oldModelPerMeter = RhinoMath.MetersPerUnit(newDoc.ModelUnitSystem);
+        // A custom unit system takes precedence over the named unit system.
+        if (!newDoc.GetCustomUnitSystem(true, out string _, out double modelMetersPerUnit))
+          modelMetersPerUnit = RhinoMath.MetersPerUnit(newDoc.ModelUnitSystem);
         // With no active document the target is taken as 1 meter per unit.
-        double newModelPerMeter = 1.0;
-        if (currentDoc != null && !currentDoc.GetCustomUnitSystem(true, out string _, out newModelPerMeter))
-          newModelPerMeter = RhinoMath.MetersPerUnit(currentDoc.ModelUnitSystem);
+        double activeMetersPerUnit = 1.0;
+        if (currentDoc != null && !currentDoc.GetCustomUnitSystem(true, out string _, out activeMetersPerUnit))
+          activeMetersPerUnit = RhinoMath.MetersPerUnit(currentDoc.ModelUnitSystem);
         // The scale is centred on the file's base point, which the translation then maps onto the
         // active base point. For example, a millimetre file (0.001) into a metre document (1.0)
         // scales by 0.001, so 2500 becomes 2.5.
-        modelToWorld *= Transform.Scale(newDoc.ModelBasePoint, oldModelPerMeter / newModelPerMeter);
+        modelToWorld *= Transform.Scale(newDoc.ModelBasePoint, modelMetersPerUnit / activeMetersPerUnit);
 
         int o = 0;
         TrySetData(DA, outputs[o++].Param.Name, () => modelToWorld);
