@@ -48,8 +48,8 @@ namespace IOComponents.ContentViewers {
                 //Draw a line for all but the first item
                 if (i > 0)
                 {
-                    using (var line = new System.Drawing.Pen(System.Drawing.Color.LightGray))
-                        G.DrawLine(line, new System.Drawing.PointF(rectangle.X,                 rectangle.Y), 
+                    using (var pen = new System.Drawing.Pen(System.Drawing.Color.LightGray))
+                        G.DrawLine(pen, new System.Drawing.PointF(rectangle.X,                 rectangle.Y), 
                                          new System.Drawing.PointF(rectangle.X + rectangle.Width, rectangle.Y));
                 }
                 string text = Names[i] + ": " + GH_NumberPreviewContainer.ToString(value, true);
