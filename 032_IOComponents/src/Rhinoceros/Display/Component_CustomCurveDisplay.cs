@@ -102,10 +102,10 @@ namespace IOComponents.Rhinoceros.Display
                     if (Attributes.Selected)
                     {
                         // Swap the colour.
-                        var selected_colour = pen.Color;
+                        var original_colour = pen.Color;
                         pen.Color = args.WireColour_Selected;
                         args.Display.DrawCurve(crv.Value, pen);
-                        pen.Color = selected_colour;
+                        pen.Color = original_colour;
                     }
                     else
                         args.Display.DrawCurve(crv.Value, pen);
