@@ -68,19 +68,19 @@ internal static class ModelContentTracking
     {
         // Lookup order is model manifest, then render content, then views. The first match wins,
         // and null means the id was not found in any of them.
-        object? id = document.Manifest.FindId(guid);
+        object? content = document.Manifest.FindId(guid);
 
-        if (id is null)
+        if (content is null)
         {
-            id = Rhino.Render.RenderContent.FromId(document, guid);
+            content = Rhino.Render.RenderContent.FromId(document, guid);
 
-            if (id is null)
+            if (content is null)
             {
-                id = document.Views.Find(guid);
+                content = document.Views.Find(guid);
             }
         }
 
-        return id;
+        return content;
     }
     
     public static bool TryGetTrackInfo(this object content, out ModelContentEnabler.TrackInfo record)
