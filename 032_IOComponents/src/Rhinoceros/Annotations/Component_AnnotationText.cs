@@ -144,7 +144,7 @@ namespace IOComponents.Rhinoceros.Annotations
             // "leave as is".
             if (!TryGetData(DA, inputs[id++].Param.Name, out IGH_GeometricGoo geometric))
                 return;
-            if (!TryGetData(DA, inputs[id++].Param.Name, out string alpha))
+            if (!TryGetData(DA, inputs[id++].Param.Name, out string text))
                 return;
             if (!TryGetData(DA, inputs[id++].Param.Name, out bool? textOriented))
                 return;
@@ -178,8 +178,8 @@ namespace IOComponents.Rhinoceros.Annotations
                         // Comparing against the text with fields evaluated avoids a rewrite, which
                         // would drop any field codes, when the incoming string already matches
                         // what is shown.
-                        if (alpha != null && alpha != te.PlainTextWithFields)
-                            te.PlainText = alpha;
+                        if (text != null && text != te.PlainTextWithFields)
+                            te.PlainText = text;
 
                         if (textLocation != null)
                         {
@@ -232,8 +232,8 @@ namespace IOComponents.Rhinoceros.Annotations
 
                     case Leader le:
                     {
-                        if (alpha != null && alpha != le.PlainTextWithFields)
-                            le.PlainText = alpha;
+                        if (text != null && text != le.PlainTextWithFields)
+                            le.PlainText = text;
 
                         // Leaders accept no location, so the input is only warned about and the
                         // Location output stays null.
@@ -273,8 +273,8 @@ namespace IOComponents.Rhinoceros.Annotations
                     {
                         // Dimensions are compared against the user text rather than the displayed
                         // measurement text.
-                        if (alpha != null && di.PlainUserText != alpha)
-                            di.PlainText = alpha;
+                        if (text != null && di.PlainUserText != text)
+                            di.PlainText = text;
 
                         if (textLocation != null)
                         {
