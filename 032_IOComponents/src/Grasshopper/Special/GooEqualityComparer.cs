@@ -165,8 +165,8 @@ namespace Grasshopper.Special
       if (goo is IGH_QuickCast quick)
         return quick.QC_Hash();
 
-      if (goo is GH_StructurePath structire)
-        return structire.Value.GetHashCode();
+      if (goo is GH_StructurePath structure)
+        return structure.Value.GetHashCode();
 
       if (goo is GH_Culture culture)
         return culture.Value.LCID;
