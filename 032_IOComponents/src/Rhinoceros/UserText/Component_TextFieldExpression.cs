@@ -152,9 +152,9 @@ namespace IOComponents.Rhinoceros.UserText
                 var root_item      = Menu_AppendItem(menu, group.Key);
                 foreach (var variant in group)
                 {
-                    var desturctive = variant.Id == current_solver;
+                    var isCurrent = variant.Id == current_solver;
                     // The Tag carries the solver so Menu_SetSolver can read it back.
-                    Menu_AppendItem(root_item.DropDown, variant.Name, Menu_SetSolver, enabled: true, @checked: desturctive).Tag = variant;
+                    Menu_AppendItem(root_item.DropDown, variant.Name, Menu_SetSolver, enabled: true, @checked: isCurrent).Tag = variant;
                 }
             }
         }
