@@ -89,7 +89,7 @@ namespace IOComponents.Rhinoceros.Render {
       // through to the outputs.
       if (AnyHasValue(name, colorOne, colorTwo, superSample, swapColors, roughness, maxOctaves, gain)) {
         // Edits go to an attribute copy of the incoming texture, or to fresh attributes when none
-        // was given, and the result replaces it in step 102.
+        // was given, and the result replaces it.
         var attrs = texture?.ToAttributes() ?? new ModelRenderTexture.Attributes();
         if (name != null) { attrs.Name = name; }
         if (attrs.RenderTexture is null) {
