@@ -96,9 +96,9 @@ namespace IOComponents.Rhinoceros.Render {
           attrs.RenderTexture = RenderContentType.NewContentFromTypeId(ContentUuids.TurbulenceTextureType) as RenderTexture;
         }
         else if (attrs.RenderTexture.TypeId != ContentUuids.TurbulenceTextureType) {
-          var physRen = RenderContentType.NewContentFromTypeId(ContentUuids.TurbulenceTextureType) as RenderTexture;
-          physRen.MatchData(attrs.RenderTexture);
-          attrs.RenderTexture = physRen;
+          var newTexture = RenderContentType.NewContentFromTypeId(ContentUuids.TurbulenceTextureType) as RenderTexture;
+          newTexture.MatchData(attrs.RenderTexture);
+          attrs.RenderTexture = newTexture;
         }
         // Colour slots are applied after the content type is settled, otherwise they would land on
         // content that is about to be replaced.
