@@ -212,29 +212,29 @@ namespace IOComponents.Rhinoceros.Query
       // same position.
       int i = 0;
       if (!TryGetData<IGH_ModelContentData>(DA, inputs[i++].Param.Name, out var root)) return;
-      if (!TryGetData<int>(DA, inputs[i++].Param.Name, out var maxDepth)) return;
       if (!TryGetData<int>(DA, inputs[i++].Param.Name, out var minDepth)) return;
+      if (!TryGetData<int>(DA, inputs[i++].Param.Name, out var maxDepth)) return;
       if (!TryGetData<Types.GH_Predicate>(DA, inputs[i++].Param.Name, out var predicate)) return;
 
       // A missing value becomes 0 here. A negative value stops the solve with no output.
-      minDepth ??= 0;
+      maxDepth ??= 0;
 
-      if (minDepth.Value < 0) return;
+      if (maxDepth.Value < 0) return;
 
-      if (maxDepth is null)
+      if (minDepth is null)
       {
-        maxDepth = 0;
+        minDepth = 0;
       }
 
       // A negative value counts relative to the other bound and is clamped at 0. For example, 3
       // and -1 give 2, and 1 and -5 give 0.
-      if (maxDepth.Value < 0)
+      if (minDepth.Value < 0)
       {
-        maxDepth = Math.Max(0, minDepth.Value + maxDepth.Value);
+        minDepth = Math.Max(0, maxDepth.Value + minDepth.Value);
       }
 
       // An inverted depth range produces no output.
-      if (maxDepth.Value > minDepth.Value) return;
+      if (minDepth.Value > maxDepth.Value) return;
 
       // Keeps the model manifest stable for the whole walk and expires this component when the
       // model changes.
@@ -282,7 +282,7 @@ namespace IOComponents.Rhinoceros.Query
 
         // The push and pop callbacks extend and trim objects_path and instance_stack in step with
         // the walk's nesting. Pressing Escape ends the walk early.
-        foreach (var child in Enumerate(root, maxDepth.Value, minDepth.Value, push: (key, value) =>
+        foreach (var child in Enumerate(root, minDepth.Value, maxDepth.Value, push: (key, value) =>
           {
             instance_stack.Add(value);
             objects_path = objects_path.AppendElement(key);
