@@ -163,8 +163,8 @@ namespace IOComponents.Rhinoceros.Objects
       this.TryGetData<Grasshopper.Rhinoceros.Drafting.ObjectDraftingColor>(DA, Component_ObjectDraftingAttributes.inputs[inputIndex++].Param.Name, out inColor);
       Grasshopper.Rhinoceros.Drafting.ObjectDraftingLineWidth inLineWidth;
       this.TryGetData<Grasshopper.Rhinoceros.Drafting.ObjectDraftingLineWidth>(DA, Component_ObjectDraftingAttributes.inputs[inputIndex++].Param.Name, out inLineWidth);
-      int? outOrder;
-      this.TryGetData<int>(DA, Component_ObjectDraftingAttributes.inputs[inputIndex++].Param.Name, out outOrder);
+      int? inOrder;
+      this.TryGetData<int>(DA, Component_ObjectDraftingAttributes.inputs[inputIndex++].Param.Name, out inOrder);
       // Without a drafting input the merge starts from default Attributes, so outputs carry only
       // the values given on the other inputs.
       Grasshopper.Rhinoceros.Drafting.ObjectDrafting.Attributes attributes = drafting != null ? drafting.ToAttributes() : new Grasshopper.Rhinoceros.Drafting.ObjectDrafting.Attributes();
@@ -180,8 +180,8 @@ namespace IOComponents.Rhinoceros.Objects
       // supplied 0 does overwrite.
       if (lineScale.HasValue)
         attributes.LineScale = lineScale;
-      if (outOrder.HasValue)
-        attributes.Order = outOrder;
+      if (inOrder.HasValue)
+        attributes.Order = inOrder;
       // Outputs are read back from the merged attributes, not from the inputs, so each one
       // reflects the override or the inherited value.
       int outputIndex = 0;
