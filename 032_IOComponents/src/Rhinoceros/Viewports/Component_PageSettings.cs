@@ -112,13 +112,13 @@ namespace IOComponents.Rhinoceros.Viewports
                     // Ratio of the new unit to the old one, with missing old units treated as 1.
                     // For example, 210 mm changed to centimetres gives 0.01 / 0.001 = 10, and 210
                     // / 10 = 21 cm, so the physical size is kept.
-                    double metersPerUnit = units.MetersPerUnit / (attributes.Units?.MetersPerUnit ?? 1);
+                    double unitRatio = units.MetersPerUnit / (attributes.Units?.MetersPerUnit ?? 1);
 
                     // Units are applied before width and height, so any explicit width or height
                     // is taken in the new units rather than being rescaled.
                     attributes.Units = (ModelUnitSystem.Value)units;
-                    attributes.PaperWidth = attributes.PaperWidth / metersPerUnit;
-                    attributes.PaperHeight = attributes.PaperHeight / metersPerUnit;
+                    attributes.PaperWidth = attributes.PaperWidth / unitRatio;
+                    attributes.PaperHeight = attributes.PaperHeight / unitRatio;
                 }
 
                 if (width.HasValue)
