@@ -132,25 +132,25 @@ namespace IOComponents.Rhinoceros.FileIO
             base.VariableParameterMaintenance();
 
             // Version
-            var idxSchema = Params.IndexOfInputParam("Version");
+            var idxVersion = Params.IndexOfInputParam("Version");
             // Each block looks its input up by name; a negative index means the input is absent
             // and its labels are skipped.
-            if (idxSchema >= 0)
+            if (idxVersion >= 0)
             {
                 // The type check skips labelling if the input is not an integer parameter.
-                if (Params.Input[idxSchema] is Param_Integer paramSchema)
+                if (Params.Input[idxVersion] is Param_Integer paramVersion)
                 {
                     // Clearing first keeps repeated maintenance calls from adding duplicate
                     // labels. The labels are stored as the integer values of the matching enum
                     // members, which is what SolveInstance reads back.
-                    paramSchema.ClearNamedValues();
+                    paramVersion.ClearNamedValues();
                     // Versions are listed newest first.
-                    paramSchema.AddNamedValue("AutoCAD 2018", (int) FileDwgWriteOptions.AutocadVersion.Acad2018);
-                    paramSchema.AddNamedValue("AutoCAD 2013", (int) FileDwgWriteOptions.AutocadVersion.Acad2013);
-                    paramSchema.AddNamedValue("AutoCAD 2010", (int) FileDwgWriteOptions.AutocadVersion.Acad2010);
-                    paramSchema.AddNamedValue("AutoCAD 2007", (int) FileDwgWriteOptions.AutocadVersion.Acad2007);
-                    paramSchema.AddNamedValue("AutoCAD 2004", (int) FileDwgWriteOptions.AutocadVersion.Acad2004);
-                    paramSchema.AddNamedValue("AutoCAD 2000", (int) FileDwgWriteOptions.AutocadVersion.Acad2000);
+                    paramVersion.AddNamedValue("AutoCAD 2018", (int) FileDwgWriteOptions.AutocadVersion.Acad2018);
+                    paramVersion.AddNamedValue("AutoCAD 2013", (int) FileDwgWriteOptions.AutocadVersion.Acad2013);
+                    paramVersion.AddNamedValue("AutoCAD 2010", (int) FileDwgWriteOptions.AutocadVersion.Acad2010);
+                    paramVersion.AddNamedValue("AutoCAD 2007", (int) FileDwgWriteOptions.AutocadVersion.Acad2007);
+                    paramVersion.AddNamedValue("AutoCAD 2004", (int) FileDwgWriteOptions.AutocadVersion.Acad2004);
+                    paramVersion.AddNamedValue("AutoCAD 2000", (int) FileDwgWriteOptions.AutocadVersion.Acad2000);
                 }
             }
 
