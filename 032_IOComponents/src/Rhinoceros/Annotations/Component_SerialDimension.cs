@@ -134,13 +134,13 @@ namespace IOComponents.Rhinoceros.Annotations
 					extents.Union(crv.GetBoundingBox(plane.Value));
 			// The cutting plane contains the line and the base plane normal, so it slices the
 			// curves at right angles to the base plane along the line.
-			var xAxis = new Plane(line.Value.From, line.Value.Direction, plane.Value.ZAxis);
+			var cuttingPlane = new Plane(line.Value.From, line.Value.Direction, plane.Value.ZAxis);
 
 			var tol = DocumentTolerance();
 			List<Point3d> curveIsects = new();
 			foreach (var crv in curves.OfType<GH_Curve>().Select(x => x.Value))
 			{
-				var crvX = Intersection.CurvePlane(crv, xAxis, tol);
+				var crvX = Intersection.CurvePlane(crv, cuttingPlane, tol);
 				if (crvX is null) continue;
 
 				var pts = new List<Point3d>(crvX.Count);
