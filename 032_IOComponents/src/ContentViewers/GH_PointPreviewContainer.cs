@@ -31,15 +31,15 @@ namespace IOComponents.ContentViewers
     public override bool Render(Graphics G, RectangleF region, int alpha)
     {
       // Z is dropped when it is exactly zero, so planar points show two bars instead of three.
-      int index = m_point.Z == 0 ? 2 : 3;
-      for (int i = 0; i < index; i++)
+      int count = m_point.Z == 0 ? 2 : 3;
+      for (int i = 0; i < count; i++)
       {
         double item = m_point[i];
 
         RectangleF box = region;
         // Each bar takes an equal share of the height, e.g. a 90 px region with Z shown gives
         // three 30 px bars at offsets 0, 30 and 60.
-        box.Height /= index;
+        box.Height /= count;
         box.Y += box.Height * i;
 
         Color c = GH_NumberPreviewContainer.ToColor(item);
