@@ -19,9 +19,9 @@ namespace IOComponents.ContentViewers
     {
         private readonly ModelLinetype m_linetype;
 
-        public GH_LinetypePreviewContainer(IGH_ActiveObject owner, ModelLinetype pattern) : base(owner)
+        public GH_LinetypePreviewContainer(IGH_ActiveObject owner, ModelLinetype linetype) : base(owner)
         {
-            m_linetype = pattern;
+            m_linetype = linetype;
         }
 
         public override string Message => m_linetype?.Path is Grasshopper.Rhinoceros.ModelContentName path ? (string)path : null;
