@@ -69,12 +69,12 @@ namespace IOComponents.Rhinoceros.Annotations
 
             // A dot can be built only from an existing dot or from a location, since a new dot has
             // no other source for its point.
-            var newAttribute = annotation is not null || location.HasValue;
+            var valid = annotation is not null || location.HasValue;
             // With no input set besides the binding dot, the incoming dot passes straight to the
             // outputs unchanged.
             if (AnyHasValue(location, primaryText, secondaryText, fontHeight, font))
             {
-                if (!newAttribute)
+                if (!valid)
                 {
                     AddRuntimeMessage(
                         GH_RuntimeMessageLevel.Remark,
