@@ -194,23 +194,23 @@ namespace IOComponents.DataFlow
       {
         if (SignalExpression == Param_BooleanSignal.Expression.Passthrough || ExpireNow)
         {
-          var inputs = Params.Input.Count - 1;
+          var count = Params.Input.Count - 1;
 
-          var trees = new GH_Structure<IGH_Goo>[inputs];
+          var trees = new GH_Structure<IGH_Goo>[count];
 
           if (SignalParam.SkipNulls || SignalValue.HasValue)
-            for (var index = 0; index < inputs; index++)
+            for (var index = 0; index < count; index++)
               DA.GetDataTree(index + 1, out trees[index]);
           else
           {
             var structure = new GH_Structure<IGH_Goo>();
-            for (var index = 0; index < inputs; index++)
+            for (var index = 0; index < count; index++)
               trees[index] = structure;
           }
 
           Skipped = 0;
           ExpireNow = false;
-          for (var index = 0; index < inputs; index++)
+          for (var index = 0; index < count; index++)
             DA.SetDataTree(index + 1, trees[index]);
         }
         else
