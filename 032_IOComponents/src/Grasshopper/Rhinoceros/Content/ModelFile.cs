@@ -226,26 +226,26 @@ namespace Grasshopper.Rhinoceros.Content
                 {
                     return null;
                 }
-                var view = Instances.ActiveRhinoDoc;
-                if (view != null)
+                var activeDoc = Instances.ActiveRhinoDoc;
+                if (activeDoc != null)
                 {
                     // None and custom units have no fixed scale to convert to, so the file keeps
                     // its own units in those cases.
-                    if (view.ModelUnitSystem != UnitSystem.None && view.ModelUnitSystem != UnitSystem.CustomUnitSystem)
+                    if (activeDoc.ModelUnitSystem != UnitSystem.None && activeDoc.ModelUnitSystem != UnitSystem.CustomUnitSystem)
                     {
                         // The true flag scales the geometry, so a 1 m line read into a millimetre
                         // document becomes 1000 mm long.
-                        doc.AdjustModelUnitSystem(view.ModelUnitSystem, true);
+                        doc.AdjustModelUnitSystem(activeDoc.ModelUnitSystem, true);
                         // Tolerances are copied after the unit change so they are in the new
                         // units.
-                        doc.ModelAbsoluteTolerance = view.ModelAbsoluteTolerance;
-                        doc.ModelAngleToleranceRadians = view.ModelAngleToleranceRadians;
+                        doc.ModelAbsoluteTolerance = activeDoc.ModelAbsoluteTolerance;
+                        doc.ModelAngleToleranceRadians = activeDoc.ModelAngleToleranceRadians;
                     }
-                    if (view.PageUnitSystem != UnitSystem.None && view.PageUnitSystem != UnitSystem.CustomUnitSystem)
+                    if (activeDoc.PageUnitSystem != UnitSystem.None && activeDoc.PageUnitSystem != UnitSystem.CustomUnitSystem)
                     {
-                        doc.AdjustPageUnitSystem(view.PageUnitSystem, true);
-                        doc.PageAbsoluteTolerance = view.PageAbsoluteTolerance;
-                        doc.PageAngleToleranceRadians = view.PageAngleToleranceRadians;
+                        doc.AdjustPageUnitSystem(activeDoc.PageUnitSystem, true);
+                        doc.PageAbsoluteTolerance = activeDoc.PageAbsoluteTolerance;
+                        doc.PageAngleToleranceRadians = activeDoc.PageAngleToleranceRadians;
                     }
                 }
                 // Must run inside the using block, because the headless document is disposed when
