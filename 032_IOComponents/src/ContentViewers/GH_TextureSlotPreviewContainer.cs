@@ -93,8 +93,8 @@ namespace IOComponents.ContentViewers
               {
                 // Numbers are treated as 0..1 grey levels; e.g. 0.5 gives 127, and values out of
                 // range are clamped.
-                int var = (int)RhinoMath.Clamp(m_textureSlot.Number.Value * 255.0, 0.0, 255.0);
-                color = Color.FromArgb(var, var, var);
+                int val = (int)RhinoMath.Clamp(m_textureSlot.Number.Value * 255.0, 0.0, 255.0);
+                color = Color.FromArgb(val, val, val);
               }
 
               float r = (color.R / 255.0f) * f;
