@@ -352,7 +352,7 @@ namespace IOComponents.Rhinoceros.Baker
                         // the content list, its last flag repeats for the remaining items.
                         foreach (var tuple in input.ZipOrLast(push, (Content, Push) => (Content, Push)))
                         {
-                            (var item, var result) = tuple;
+                            (var item, var pushFlag) = tuple;
                             IGH_ModelContent bakedItem = null, contentItem = item;
                             var type = GetContentType(contentItem);
 
@@ -367,14 +367,14 @@ namespace IOComponents.Rhinoceros.Baker
                                 // false skips pushing. null pushes with Find permission only, so
                                 // existing content is looked up but nothing is added or modified.
                                 // true uses the configured permissions.
-                                if (result != false)
+                                if (pushFlag != false)
                                 {
                                     // In Update mode, the id of the object stored at this slot is
                                     // passed as the target ObjectId, so the push modifies that
                                     // object instead of adding a new one.
                                     var bookmark = stream != null && type == ContentType.Objects && sourceIndex < stream.Count ? ((RhinoObject)stream[sourceIndex]).Id : Guid.Empty;
 
-                                    var context = ((PushContentContext)(result == true ? Permissions : PushContentPermissions.Find)).Content(_ActiveObjectMap, Source, Mode == TrackingMode.Update ? ModelContentEnabler.TrackInfo.Parse(root.TrakingId) : ModelContentEnabler.TrackInfo.Empty, authority, document, PushContentContext.CreateObjectAttributes(Mode == TrackingMode.Update ? bookmark : Guid.Empty));
+                                    var context = ((PushContentContext)(pushFlag == true ? Permissions : PushContentPermissions.Find)).Content(_ActiveObjectMap, Source, Mode == TrackingMode.Update ? ModelContentEnabler.TrackInfo.Parse(root.TrakingId) : ModelContentEnabler.TrackInfo.Empty, authority, document, PushContentContext.CreateObjectAttributes(Mode == TrackingMode.Update ? bookmark : Guid.Empty));
                                     if (item.PushContent(context, out var runtimeId))
                                     {
                                         var id = new ModelContentId(context.Target, Guid.Parse(runtimeId));
@@ -383,10 +383,10 @@ namespace IOComponents.Rhinoceros.Baker
                                         if (item.ContentId == null)
                                             KeepAliveContent(document, id.ContentId);
                                         item = item.PullContent(id);
-                                        if (result == true && type == ContentType.Objects && meshingParams != null)
+                                        if (pushFlag == true && type == ContentType.Objects && meshingParams != null)
                                             document.Objects.Find(id.ContentId).CreateMeshes(MeshType.Render, meshingParams, false);
                                     }
-                                    else if (result == true)
+                                    else if (pushFlag == true)
                                         AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, $"Failed to {Mode.ToString().ToLower()} {item} at {DA.ParameterTargetPath(0)} ({contentList.Count})");
                                 }
                             }
