@@ -425,11 +425,11 @@ namespace IOComponents.Rhinoceros.Baker
                 {
                     if (IsActive(document, true))
                     {
-                        var tuple = CurrentContent(document);
-                        if (tuple != null)
-                            for (var i = 0; i < tuple.Length; i++)
+                        var contents = CurrentContent(document);
+                        if (contents != null)
+                            for (var i = 0; i < contents.Length; i++)
                             {
-                                var content = tuple[i];
+                                var content = contents[i];
                                 foreach (var batch in content)
                                     if(batch.Key >= RunCount)
                                     if (bakeInput[Math.Min(bakeInput.Count - 1, batch.Key)].Cast<GH_Boolean>().LastOrDefault() == null)
