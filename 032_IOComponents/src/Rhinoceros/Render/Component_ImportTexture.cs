@@ -138,7 +138,7 @@ namespace IOComponents.Rhinoceros.Render
             if (bitmap is object)
             {
               // let Rhino know we're scalling the physical size
-              texture.Fields.Set("rdk-texture-projection-mode", 4);
+              texture.Fields.Set("rdk-texture-projection-mode", (int)TextureProjectionMode.WcsBox);
 
               // HorizontalResolution is dots per inch, so pixels divided by it gives inches. The
               // factor converts inches to model units: in a millimetre model it is 0.0254 / 0.001
