@@ -118,7 +118,7 @@ namespace IOComponents.Rhinoceros.Display
         /// <summary>
         /// Transparency at or below this value is treated as opaque.
         /// </summary>
-        private const double TransparencyThreshold = 2.3283064365386963E-10;
+        private const double TransparencyThreshold = RhinoMath.ZeroTolerance;
 
         /// <summary>
         /// Whether the item should be included when executing a render. If false, it will not display at all while executing a render.
