@@ -71,26 +71,26 @@ namespace IOComponents.Rhinoceros.Render
     {
       base.VariableParameterMaintenance();
 
-      int paramBumpScaleIndex = Params.IndexOfInputParam("Bump Texture");
-      if (paramBumpScaleIndex >= 0)
+      int paramBumpTypeIndex = Params.IndexOfInputParam("Bump Texture");
+      if (paramBumpTypeIndex >= 0)
       {
-        if (Params.Input[paramBumpScaleIndex] is Param_Integer paramBumpScale)
+        if (Params.Input[paramBumpTypeIndex] is Param_Integer paramBumpType)
         {
-          paramBumpScale.ClearNamedValues();
-          paramBumpScale.AddNamedValue("None", (int)BumpTextureType.None);
-          paramBumpScale.AddNamedValue("Hatch", (int)BumpTextureType.Hatch);
-          paramBumpScale.AddNamedValue("Crosshatch", (int)BumpTextureType.Crosshatch);
-          paramBumpScale.AddNamedValue("Dots", (int)BumpTextureType.Dot);
-          paramBumpScale.AddNamedValue("Grit", (int)BumpTextureType.Grit);
-          paramBumpScale.AddNamedValue("Leather", (int)BumpTextureType.Leather);
-          paramBumpScale.AddNamedValue("Speckle", (int)BumpTextureType.Speckle);
+          paramBumpType.ClearNamedValues();
+          paramBumpType.AddNamedValue("None", (int)BumpTextureType.None);
+          paramBumpType.AddNamedValue("Hatch", (int)BumpTextureType.Hatch);
+          paramBumpType.AddNamedValue("Crosshatch", (int)BumpTextureType.Crosshatch);
+          paramBumpType.AddNamedValue("Dots", (int)BumpTextureType.Dot);
+          paramBumpType.AddNamedValue("Grit", (int)BumpTextureType.Grit);
+          paramBumpType.AddNamedValue("Leather", (int)BumpTextureType.Leather);
+          paramBumpType.AddNamedValue("Speckle", (int)BumpTextureType.Speckle);
         }
       }
 
-      int paramBumpTypeIndex = Params.IndexOfInputParam("Bump Scale");
-      if (paramBumpTypeIndex >= 0)
+      int paramBumpScaleIndex = Params.IndexOfInputParam("Bump Scale");
+      if (paramBumpScaleIndex >= 0)
       {
-        if (Params.Input[paramBumpTypeIndex] is Param_Integer paramBumpScale)
+        if (Params.Input[paramBumpScaleIndex] is Param_Integer paramBumpScale)
         {
           paramBumpScale.ClearNamedValues();
           paramBumpScale.AddNamedValue("XXXS", (int)BumpTextureSize.XXXS);
