@@ -155,15 +155,15 @@ public class Component_LinesPattern : ZuiComponent
       base.DrawViewportWires(args);
 
       // Draws every rectangle in the input's data, not only one.
-      foreach (var param in Params.Input[0].VolatileData.AllData(true).OfType<GH_Rectangle>())
+      foreach (var tile in Params.Input[0].VolatileData.AllData(true).OfType<GH_Rectangle>())
       {
-         var rectangle = param.Value;
-         var origin = param.Value.Plane.Origin;
+         var rectangle = tile.Value;
+         var origin = tile.Value.Plane.Origin;
 
-         var arrow_x = param.Value.Plane.XAxis;
+         var arrow_x = tile.Value.Plane.XAxis;
          args.Display.DrawDirectionArrow(origin, arrow_x * 0.5, Color.DarkRed);
 
-         var arrow_y = param.Value.Plane.YAxis;
+         var arrow_y = tile.Value.Plane.YAxis;
          args.Display.DrawDirectionArrow(origin, arrow_y * 0.5, Color.DarkGreen);
 
 
