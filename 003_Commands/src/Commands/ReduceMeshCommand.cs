@@ -930,7 +930,7 @@ namespace Commands.Commands
           }
 
           // Cull degenerate faces
-          int big_C = mesh_reduced.Faces.CullDegenerateFaces();
+          int culled_face_count = mesh_reduced.Faces.CullDegenerateFaces();
           // Convert all quads to triangles
           if( ! mesh_reduced.Faces.ConvertQuadsToTriangles())
           {
@@ -938,11 +938,11 @@ namespace Commands.Commands
             continue;
           }
 
-          int small_c = mesh_reduced.Faces.CullDegenerateFaces();
+          int culled_triangle_count = mesh_reduced.Faces.CullDegenerateFaces();
 
           // Remember the source quad of every face as Face Tags that survive the reduction. Only when
           // neither cull changed the faces at all, as then the tags account for every face
-          int[] source_face_tags = keepQuads && 0 == big_C && 0 == small_c
+          int[] source_face_tags = keepQuads && 0 == culled_face_count && 0 == culled_triangle_count
             ? SourceFaceTags(mesh_source_copy, mesh_reduced)
             : System.Array.Empty<int>();
 
