@@ -1329,7 +1329,7 @@ namespace Commands.Commands
       // is tried, which costs spanU * spanV steps.
       if (targetQuadCount >= (long)spanU * spanV)
         return;
-      long best_area = long.MaxValue;
+      long best_difference = long.MaxValue;
       int best_imbalance = int.MaxValue;
       for (int u = 1; u <= spanU; ++u)
       {
@@ -1340,13 +1340,13 @@ namespace Commands.Commands
         for (int v = 1; v <= spanV; ++v)
         {
           int iv = (spanV + v - 1) / v;
-          long area = Math.Abs((long)iu * iv - targetQuadCount);
+          long difference = Math.Abs((long)iu * iv - targetQuadCount);
           int imbalance = Math.Abs(u - v);
           // For a 10 by 10 grid with a target of 25, strides 2 and 2 give 5 * 5 = 25 exactly. That
           // pair also beats 1 and 4, because the strides are equal.
-          if (area < best_area || (area == best_area && imbalance < best_imbalance))
+          if (difference < best_difference || (difference == best_difference && imbalance < best_imbalance))
           {
-            best_area = area;
+            best_difference = difference;
             best_imbalance = imbalance;
             strideU = u;
             strideV = v;
