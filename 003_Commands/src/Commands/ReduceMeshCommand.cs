@@ -1866,7 +1866,7 @@ namespace Commands.Commands
         this.m_draw_locked_check_box.CheckedChanged += drawLockedCheckBox_CheckedChanged;
         Closed += OnClosed;
 
-        Label label_reduce_to = new Label { Text = Localization.LocalizeString("Starting polygon count", 1431) };
+        Label label_starting_count = new Label { Text = Localization.LocalizeString("Starting polygon count", 1431) };
         Label starting_face_count = new Label { Text = m_face_count.ToString("N0") };
         Size spacingSize = RhinoLayout.Spacing(RhinoLayout.SpacingType.Standard);
         TableLayout face_count_layout = new TableLayout
@@ -1874,7 +1874,7 @@ namespace Commands.Commands
           Spacing = spacingSize,
           Rows =
           {
-            new TableRow(label_reduce_to, starting_face_count)
+            new TableRow(label_starting_count, starting_face_count)
           }
         };
 
@@ -2054,18 +2054,18 @@ namespace Commands.Commands
         Content = large_layout;
 
         // The ids of the selected objects, for the preview conduit
-        var objSelectedComponents = new RhinoList<Guid>();
+        var selectedObjectIds = new RhinoList<Guid>();
         foreach (var objRef in m_objectSelection)
         {
           if (null != objRef)
-            objSelectedComponents.Add(objRef.ObjectId);
+            selectedObjectIds.Add(objRef.ObjectId);
           else
-            objSelectedComponents.Add(Guid.Empty);
+            selectedObjectIds.Add(Guid.Empty);
         }
 
         // The conduit reads the dialog's own mesh array and lock set, so whatever is rebuilt there
         // is drawn without being handed over again.
-        this.m_preview_display_conduit = new DrawMeshPreviewDisplayConduit(objSelectedComponents, m_mesh_array, m_locked_components);
+        this.m_preview_display_conduit = new DrawMeshPreviewDisplayConduit(selectedObjectIds, m_mesh_array, m_locked_components);
         m_preview_display_conduit.Enabled = true;
         m_preview_display_conduit.ShowLocked = ShowLocked;
 
