@@ -1412,9 +1412,9 @@ namespace Commands.Commands
     /// </summary>
     private static double CommandPromptTextHeightInLogicalPixels()
     {
-      double logicalPixelsPerPoint = ApplicationSettings.AppearanceSettings.CommandPromptFontSize / 10.0;
-      double logicalPixelsPerBitmapPixel = HostUtils.RunningOnWindows ? 4.0 / 3.0 : 1.0;
-      return logicalPixelsPerPoint * logicalPixelsPerBitmapPixel;
+      double promptHeightInPoints = ApplicationSettings.AppearanceSettings.CommandPromptFontSize / 10.0;
+      double logicalPixelsPerPoint = HostUtils.RunningOnWindows ? 4.0 / 3.0 : 1.0;
+      return promptHeightInPoints * logicalPixelsPerPoint;
     }
 
     private static int OverlayTextHeightInLogicalPixels()
