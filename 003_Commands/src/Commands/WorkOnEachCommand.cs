@@ -1564,10 +1564,10 @@ namespace Commands.Commands
       double tipPlacementOffset = gripGap + tipLengthInClientPixels;
       // Client positions are mapped back onto the world line, so the arrow stays on the 3D axis
       // under perspective.
-      Point3d sourceTipApex = PointOnLineSeenAtClientPoint(viewport, axisInWorld, fromInClient + direction * gripGap);
-      Point3d sourceTipBack = PointOnLineSeenAtClientPoint(viewport, axisInWorld, toInClient - direction * gripGap);
-      Point3d destinationTipApex = PointOnLineSeenAtClientPoint(viewport, axisInWorld, toInClient - direction * tipPlacementOffset);
-      if (!sourceTipApex.IsValid || !sourceTipBack.IsValid || !destinationTipApex.IsValid)
+      Point3d lineStart = PointOnLineSeenAtClientPoint(viewport, axisInWorld, fromInClient + direction * gripGap);
+      Point3d tipApex = PointOnLineSeenAtClientPoint(viewport, axisInWorld, toInClient - direction * gripGap);
+      Point3d tipBack = PointOnLineSeenAtClientPoint(viewport, axisInWorld, toInClient - direction * tipPlacementOffset);
+      if (!lineStart.IsValid || !tipApex.IsValid || !tipBack.IsValid)
         return;
 
       viewport.GetCameraFrame(out Plane cameraFrame);
@@ -1578,15 +1578,15 @@ namespace Commands.Commands
       if (!tipWidthDirection.Unitize())
         return;
 
-      if (!viewport.GetWorldToScreenScale(destinationTipApex, out double pixelsPerWorldUnit) || !(pixelsPerWorldUnit > 0.0))
+      if (!viewport.GetWorldToScreenScale(tipBack, out double pixelsPerWorldUnit) || !(pixelsPerWorldUnit > 0.0))
         return;
 
       // The tip width is given in pixels and converted to world units at the tip's depth.
       double worldTipWidth = tipWidthAtScreen / pixelsPerWorldUnit;
       tipWidthDirection *= worldTipWidth;
 
-      pipeline.DrawLine(sourceTipApex, destinationTipApex, color);
-      pipeline.DrawPolygon(new[] { sourceTipBack, destinationTipApex + tipWidthDirection, destinationTipApex - tipWidthDirection }, color, true);
+      pipeline.DrawLine(lineStart, tipBack, color);
+      pipeline.DrawPolygon(new[] { tipApex, tipBack + tipWidthDirection, tipBack - tipWidthDirection }, color, true);
     }
 
     [SuppressMessage("Design", "CA1034:Nested types should not be visible")]
