@@ -1648,10 +1648,10 @@ namespace Commands.Commands
 
         // The start-to-end distance is passed to Circle as a radius, so the circles pass through
         // the end grip.
-        double sphereDiameter = ((Point3d)m_from_slider.TrackingPoint).DistanceTo(m_to_slider.TrackingPoint.Value);
+        double sphereRadius = ((Point3d)m_from_slider.TrackingPoint).DistanceTo(m_to_slider.TrackingPoint.Value);
         Color attractorColor = ApplicationSettings.AppearanceSettings.CrosshairColor;
 
-        Circle g_circle = new Circle(curveDisplayCPlane, sphereDiameter);
+        Circle g_circle = new Circle(curveDisplayCPlane, sphereRadius);
         p.DrawCircle(g_circle, attractorColor);
 
         var g_circleDisplayCPlane = curveDisplayCPlane;
