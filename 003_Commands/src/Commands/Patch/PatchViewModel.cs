@@ -1388,12 +1388,12 @@ namespace Commands.Commands.Patch
     {
       if (pointConstraints == null && curveConstraints == null)
         return true;
-      foreach (var ptRef in MeshConstraints)
+      foreach (var meshRef in MeshConstraints)
       {
-        var mesh = ptRef.ObjRef?.Mesh();
+        var mesh = meshRef.ObjRef?.Mesh();
         if (mesh != null)
         {
-          if (ptRef.Continuity == PatchContinuity.Internal)
+          if (meshRef.Continuity == PatchContinuity.Internal)
           {
             if (pointConstraints != null)
             {
