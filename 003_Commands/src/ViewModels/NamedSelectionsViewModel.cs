@@ -529,9 +529,9 @@ namespace Commands.ViewModels
             }
           }
 
-          foreach (var sub_object_id in tree_item.NamedSelection.SubObjects)
+          foreach (var source_sub_object in tree_item.NamedSelection.SubObjects)
           {
-            var copy_from_list = sub_object_id.SubObjectChildren.Where(c => c.Id == original_object_id).ToList();
+            var copy_from_list = source_sub_object.SubObjectChildren.Where(c => c.Id == original_object_id).ToList();
             if (!copy_from_list.Any())
               continue;
 
@@ -543,8 +543,8 @@ namespace Commands.ViewModels
 
             var componentSubObject = new NsSubObject
             {
-              LocalName = sub_object_id.LocalName,
-              ComponentIndexType = sub_object_id.ComponentIndexType
+              LocalName = source_sub_object.LocalName,
+              ComponentIndexType = source_sub_object.ComponentIndexType
             };
 
             foreach (var sub_object in copy_from_list)
@@ -700,18 +700,18 @@ namespace Commands.ViewModels
 
     private void ValidateSelections()
     {
-      var top_level_items = new List<NsGridItem>();
+      var empty_items = new List<NsGridItem>();
       foreach (var item in TreeGridCollection)
       {
         if (item is NsGridItem grid_item)
         {
           if (grid_item.NamedSelection.ItemCount == 0)
           {
-            top_level_items.Add(grid_item);
+            empty_items.Add(grid_item);
           }
         }
       }
-      foreach (var item in top_level_items)
+      foreach (var item in empty_items)
       {
         DeletedTreeItems.Add(item);
         TreeGridCollection.Remove(item);
@@ -727,7 +727,7 @@ namespace Commands.ViewModels
     {
       if (!DeletedTreeItems.Any())
         return;
-      List<NsGridItem> render_mesh_restore = new List<NsGridItem>();
+      List<NsGridItem> items_to_restore = new List<NsGridItem>();
       var distinct_deleted_list =
         DeletedTreeItems.ToList().GroupBy(c => c.NamedSelection.Name).Select(c => c.FirstOrDefault()).Where(c =>
           c.NamedSelection.StandardObjectTypes.Exists(i => i.ObjectsMap.Any(j => j.Key == id))).ToList();
@@ -736,7 +736,7 @@ namespace Commands.ViewModels
         foreach (var item in distinct_deleted_list)
         {
           item.NamedSelection.IsDeleted = false;
-          render_mesh_restore.Add(item);
+          items_to_restore.Add(item);
         }
       }
       var sub_object_list = DeletedTreeItems.ToList().GroupBy(c => c.NamedSelection.Name).Select(c => c.LastOrDefault())
@@ -770,7 +770,7 @@ namespace Commands.ViewModels
           if (no_deleted_subobjects_item)
           {
             item.NamedSelection.IsDeleted = false;
-            render_mesh_restore.Add(item);
+            items_to_restore.Add(item);
           }
         }
       }
@@ -780,10 +780,10 @@ namespace Commands.ViewModels
       foreach (var item in lists_left)
       {
         item.NamedSelection.IsDeleted = false;
-        render_mesh_restore.Add(item);
+        items_to_restore.Add(item);
       }
 
-      foreach (var item in render_mesh_restore)
+      foreach (var item in items_to_restore)
       {
         if (DeletedTreeItems.Contains(item))
         {
