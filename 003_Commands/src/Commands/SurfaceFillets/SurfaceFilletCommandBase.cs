@@ -313,7 +313,7 @@ namespace Commands.Commands.SurfaceFillets
                     if (resBreps[i].Count > 0)
                     {
                         var att = objAttrs[i];
-                        var viewports = refs[i].Object().GetActiveVisualAnalysisModes();
+                        var analysisModes = refs[i].Object().GetActiveVisualAnalysisModes();
 
                         var gripsOn = refs[i].Object().GripsOn;
                         for (int j = 0; j < resBreps[i].Count; j++)
@@ -326,11 +326,11 @@ namespace Commands.Commands.SurfaceFillets
                                 {
                                     obj.GripsOn = gripsOn;
                                 }
-                                if (viewports != null)
+                                if (analysisModes != null)
                                 {
-                                    for (int m = 0; m < viewports.Length; m++)
+                                    for (int m = 0; m < analysisModes.Length; m++)
                                     {
-                                        obj.EnableVisualAnalysisMode(viewports[m], true);
+                                        obj.EnableVisualAnalysisMode(analysisModes[m], true);
                                     }
                                 }
                             }
@@ -750,7 +750,7 @@ namespace Commands.Commands.SurfaceFillets
                                     var att = objAttrs[i];
                                     if (att is null)
                                         att = doc.CreateDefaultAttributes();
-                                    var viewports = refs[i].Object().GetActiveVisualAnalysisModes();
+                                    var analysisModes = refs[i].Object().GetActiveVisualAnalysisModes();
 
                                     var gripsOn = refs[i].Object().GripsOn;
                                     for (int j = 0; j < resBreps[i].Count; j++)
@@ -763,11 +763,11 @@ namespace Commands.Commands.SurfaceFillets
                                             {
                                                 obj.GripsOn = gripsOn;
                                             }
-                                            if (viewports != null)
+                                            if (analysisModes != null)
                                             {
-                                                for (int v = 0; v < viewports.Length; v++)
+                                                for (int v = 0; v < analysisModes.Length; v++)
                                                 {
-                                                    obj.EnableVisualAnalysisMode(viewports[v], true);
+                                                    obj.EnableVisualAnalysisMode(analysisModes[v], true);
                                                 }
                                             }
                                         }
