@@ -303,10 +303,10 @@ namespace Commands.Commands.PointDeviationCommand
       var cosOutAngle = Math.Cos(ProximityAngle * Math.PI / 180.0);
 
       // A plain distance threshold, compared directly with the distance.
-      var ignoreD2 = IgnoreDistance;
+      var ignoreDist = IgnoreDistance;
       foreach (DistAnglePair dap in DistanceAndAngles)
       {
-        if (dap.Dist >= ignoreD2)
+        if (dap.Dist >= ignoreDist)
           continue;
         if (dap.Angle < cosOutAngle)
           continue;
@@ -1046,11 +1046,11 @@ namespace Commands.Commands.PointDeviationCommand
             if (col != HairColor.Unknown)
             {
               // Points that also came from a point cloud are marked separately.
-              var is_used = CloudInputPoints.Contains(UsedPoints[i]);
+              var is_cloud_point = CloudInputPoints.Contains(UsedPoints[i]);
               if (ShowHair)
-                Display.AddHair(new Line(cp, p), UsedPoints[i], col, is_used);
+                Display.AddHair(new Line(cp, p), UsedPoints[i], col, is_cloud_point);
               else
-                Display.AddPoint(UsedPoints[i], col, is_used);
+                Display.AddPoint(UsedPoints[i], col, is_cloud_point);
             }
           }
         }
