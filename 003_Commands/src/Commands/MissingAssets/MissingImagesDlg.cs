@@ -412,7 +412,7 @@ namespace Commands.Commands.MissingAssets
 
     void EnableDisableControls()
     {
-      bool selected = false, hasitems = false, hasMissingItems = false;
+      bool selected = false, hasitems = false, hasExistingItems = false;
 
       MissingAssetsPage.PageType pgType = MissingAssetsPage.PageType.Unknown;
 
@@ -432,14 +432,14 @@ namespace Commands.Commands.MissingAssets
           // Null-conditional access yields an int?, and hence the null check below. The gather
           // button depends on this count of selected items whose Exists is true.
           var gvSelectedCount = p.TreeGridViewControl?.SelectedItems?.OfType<MissingAssetsPage.AssetListTreeGridItem>().Where(x => x.Exists).Count();
-          hasMissingItems = gvSelectedCount != null && gvSelectedCount > 0;
+          hasExistingItems = gvSelectedCount != null && gvSelectedCount > 0;
         }
 
       }
 
       m_button_replace.Enabled = selected;
       m_button_remove.Enabled = selected;
-      m_button_gather.Enabled = hasMissingItems;
+      m_button_gather.Enabled = hasExistingItems;
       m_button_search_online.Enabled = selected;
       // Edit is enabled from the usage list selection, not from the asset selection.
       bool bEnableEditContentButton = m_list_usage.SelectedIndex >= 0;
