@@ -595,20 +595,20 @@ namespace Commands.Commands.MissingAssets
       var buttonLoc = new Point(button.Parent.PointToScreen(button.Location));
       int border = 8;
       int gap = 8;
-      int yAdj = 0;
+      int xAdj = 0;
       // On Windows the tip sits closer to the button. A tip below a button is also shifted 6 px
-      // left, and yAdj is applied to X.
+      // left.
       if (Rhino.Runtime.HostUtils.RunningOnWindows)
       {
         border = 3;
         gap = 5;
-        yAdj = 6;
+        xAdj = 6;
       }
 
       // The bottom-row buttons take their tip below, and the side action buttons take it to their
       // right.
       if (below)
-        m_tip.Location = new Point(buttonLoc.X - yAdj, buttonLoc.Y + button.Height + gap);
+        m_tip.Location = new Point(buttonLoc.X - xAdj, buttonLoc.Y + button.Height + gap);
       else
         m_tip.Location = new Point(buttonLoc.X + button.Width + border, buttonLoc.Y);
 
