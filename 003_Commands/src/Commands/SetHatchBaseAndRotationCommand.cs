@@ -708,11 +708,11 @@ public class SetHatchBaseAndRotationCommand : Command
 
             var anchorScreen = new Point3d(m_anchor);
             anchorScreen.Transform(xform);
-            var accessScreen = new Point3d(m_anchor + screenRight);
-            accessScreen.Transform(xform);
+            var rightScreen = new Point3d(m_anchor + screenRight);
+            rightScreen.Transform(xform);
             var anchorPixel = new Point2d(anchorScreen.X, anchorScreen.Y);
-            var accessPixel = new Point2d(accessScreen.X, accessScreen.Y);
-            var screenRightPixLen = anchorPixel.DistanceTo(accessPixel);
+            var rightPixel = new Point2d(rightScreen.X, rightScreen.Y);
+            var screenRightPixLen = anchorPixel.DistanceTo(rightPixel);
 
             var bbox = m_hatch_bbox;
             var maxDimW = bbox.IsValid ? bbox.Diagonal.Length : m_radius * 2;
@@ -720,7 +720,7 @@ public class SetHatchBaseAndRotationCommand : Command
 
             // This is the pixel length per degree of a span as wide as the hatch box diagonal. It
             // sets how fine the ticks and labels can get.
-            var degrees360AtHatch = hatchScreenPixW / 360.0;
+            var pixelsPerDegree = hatchScreenPixW / 360.0;
 
             const double minGap = 3.5;
             double[] steps = {15, 5, 1, 0.5, 0.25, 0.1, 0.05, 0.025, 0.01};
@@ -730,7 +730,7 @@ public class SetHatchBaseAndRotationCommand : Command
             // For example, 10 px per degree gives 0.5, because 0.25 gives only 2.5 px.
             foreach (var step in steps)
             {
-                if (degrees360AtHatch * step >= minGap) m_tick_step = step;
+                if (pixelsPerDegree * step >= minGap) m_tick_step = step;
             }
 
             for (var deg = 0.0; deg < 360.0; deg += m_tick_step)
@@ -777,7 +777,7 @@ public class SetHatchBaseAndRotationCommand : Command
             // is 90.
             foreach (var candidate in labelSteps)
             {
-                if (degrees360AtHatch * candidate >= 30.0) labelDeg = candidate;
+                if (pixelsPerDegree * candidate >= 30.0) labelDeg = candidate;
             }
 
             var nA = Math.Min(255, cA + 60);
