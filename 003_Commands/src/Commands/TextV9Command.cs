@@ -634,7 +634,7 @@ namespace Commands.Commands
       if (string.Equals(font_name, model.SelectedFontQuartetName, System.StringComparison.InvariantCultureIgnoreCase))
         return; // no change
 
-      string quartuet_name = null;
+      string quartet_name = null;
       foreach (var quartet in model.FontQuartets)
       {
         // Matching is case-insensitive, but the quartet's own spelling is stored.
@@ -642,18 +642,18 @@ namespace Commands.Commands
           || string.Equals(font_name, quartet.QuartetName, System.StringComparison.InvariantCultureIgnoreCase)
           )
         {
-          quartuet_name = quartet.QuartetName;
+          quartet_name = quartet.QuartetName;
           break;
         }
       }
 
-      if (null == quartuet_name)
+      if (null == quartet_name)
       {
         RhinoApp.WriteLine(Rhino.UI.Localization.LocalizeString("{0} is not a valid font name.", 1508), font_name);
       }
       else
       {
-        model.SelectedFontQuartetName = quartuet_name;
+        model.SelectedFontQuartetName = quartet_name;
       }
     }
 
