@@ -606,7 +606,7 @@ namespace Commands.Commands.Patch
         return Result.Failure;
       
       // This snapshot of the constraints is what Cancel restores.
-      var add = Collection.ToList();
+      var original = Collection.ToList();
 
       foreach (var o in doc.Objects.GetSelectedObjects(false, false))
       {
@@ -678,10 +678,10 @@ namespace Commands.Commands.Patch
           if (result == GetResult.Cancel)
           {
             // revert
-            if (!Collection.SequenceEqual(add))
+            if (!Collection.SequenceEqual(original))
             {
               Collection.Clear();
-              Collection.AddRange(add);
+              Collection.AddRange(original);
             }
 
             rc = Result.Cancel;
@@ -699,7 +699,7 @@ namespace Commands.Commands.Patch
               // A pick made with the selection modifier held on mouse down (Control on Windows,
               // Command on Mac) removes objects instead of adding them. Keyboard-only picks have
               // no mouse down and always add.
-              var add2 = !(mouseCallback.WasMouseDown && mouseCallback.CtrlWasDownOnMouseDown);
+              var add = !(mouseCallback.WasMouseDown && mouseCallback.CtrlWasDownOnMouseDown);
               try
               {
                 // Notifications are suspended so that a multi-object pick raises one change rather
@@ -714,10 +714,10 @@ namespace Commands.Commands.Patch
 
                   // Adding an object that is already a constraint is skipped, so the set never
                   // holds the same reference twice.
-                  if (add2 && ViewModel.AllConstraints.Any(c => ObjRefComparer.Default.Equals(c.ObjRef, oRef)))
+                  if (add && ViewModel.AllConstraints.Any(c => ObjRefComparer.Default.Equals(c.ObjRef, oRef)))
                     continue;
                   
-                  if (add2)
+                  if (add)
                   {
                     if (obj is PointObject)
                     {
