@@ -353,8 +353,8 @@ namespace Commands.Preview
                 var serial = _document.RuntimeSerialNumber;
                 if (Zebra && !UnsafeNativeMethods.CRhinoVisualAnalysisMode_GetZebraDisplaySuppressed(serial))
                 {
-                    var zebraBlack = Color.White;
-                    e.Display.DrawZebraPreview(brep, zebraBlack);
+                    var zebraWhite = Color.White;
+                    e.Display.DrawZebraPreview(brep, zebraWhite);
                     continue;
                 }
 
