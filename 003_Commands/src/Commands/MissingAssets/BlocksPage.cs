@@ -413,11 +413,11 @@ namespace Commands.Commands.MissingAssets
       if (Guid.Empty == id)
         return false;
 
-      var objId = doc.Objects.Find(id);
-      if (objId == null)
+      var obj = doc.Objects.Find(id);
+      if (obj == null)
         return false;
 
-      if (objId.IsDeleted || !objId.Visible)
+      if (obj.IsDeleted || !obj.Visible)
         return false;
 
       // UnselectAll runs first so BlockEdit acts on this one instance only.
