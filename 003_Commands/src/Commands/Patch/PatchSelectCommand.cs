@@ -174,9 +174,9 @@ namespace Commands.Commands.Patch
                             continue;
 
                         var count = go.ObjectCount;
-                        var shiftDown = IsSelectionModifierDown();
+                        var modifierDown = IsSelectionModifierDown();
                         // A held modifier turns every object in this pick into a removal.
-                        var addMode = !shiftDown;
+                        var addMode = !modifierDown;
                         for (int i = 0; i < count; i++)
                         {
 
