@@ -236,8 +236,8 @@ namespace Commands.Commands.SurfaceFillets
       go.OneByOnePostSelect = true;
       go.AcceptNumber(false, false);
       go.DeselectAllBeforePostSelect = false;
-      double railObjectpreSelectSurfaceParameter;
-      rc = GetCurve(Localization.LocalizeString("Select a curve that is on a surface.", 2441), doc, go, mode, _tol, out _railCurve, out railObjectpreSelectSurfaceParameter, out _railCurveObjRefs);
+      double railCurveSelParameter;
+      rc = GetCurve(Localization.LocalizeString("Select a curve that is on a surface.", 2441), doc, go, mode, _tol, out _railCurve, out railCurveSelParameter, out _railCurveObjRefs);
       if (rc != Result.Success)
       {
         // Each cancel or failure clears the partial picks and still saves settings before
