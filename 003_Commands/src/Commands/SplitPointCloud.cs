@@ -227,12 +227,12 @@ namespace Commands.Commands
                 b += c.B;
             }
 
-            var avg = (double)colors.Length;
+            var count = (double)colors.Length;
             // Math.Round rounds halves to even, so red values 10 and 11 average to 10.5 and give
             // 10. Alpha is ignored, and the result is opaque.
-            r = Math.Round(r / avg);
-            g = Math.Round(g / avg);
-            b = Math.Round(b / avg);
+            r = Math.Round(r / count);
+            g = Math.Round(g / count);
+            b = Math.Round(b / count);
 
             return Color.FromArgb((int)r, (int)g, (int)b);
         }
