@@ -232,15 +232,15 @@ namespace Commands.Commands.Patch
         foreach (var td in dots)
         {
           Point3d loc = td.Point;
-          Vector3d toTop = Doc.Views.ActiveView.ActiveViewport.CameraX;
+          Vector3d sideOffset = Doc.Views.ActiveView.ActiveViewport.CameraX;
           Doc.Views.ActiveView.ActiveViewport.GetWorldToScreenScale(loc, out var ds);
           // Offsets along the camera X axis by about 80 pixels at any zoom: 0 leaves G0 labels on
           // the point, 1 moves G1 one way and -1 moves G2 the other.
-          toTop *= off * (80 / ds);
+          sideOffset *= off * (80 / ds);
           // Overwrites the font height on the view model's own dots.
           td.FontHeight = 12;
-          e.Display.DrawLine(loc, loc + toTop, borderColor);
-          DrawPillDot(e, td, loc + toTop, borderColor, warn, borderColor);
+          e.Display.DrawLine(loc, loc + sideOffset, borderColor);
+          DrawPillDot(e, td, loc + sideOffset, borderColor, warn, borderColor);
         }
       }
 
