@@ -253,7 +253,7 @@ namespace Commands.Commands.PointCloudAnalysis
           return;
 
         var frameColor = Eto.Drawing.SystemColors.ControlText;
-        var panelColor = Rhino.Runtime.HostUtils.RunningInDarkMode ? Eto.Drawing.Colors.White : Eto.Drawing.Colors.Black;
+        var handleColor = Rhino.Runtime.HostUtils.RunningInDarkMode ? Eto.Drawing.Colors.White : Eto.Drawing.Colors.Black;
 
         var bins = m_vm.HistogramBins;
         // Baseline.
@@ -300,17 +300,17 @@ namespace Commands.Commands.PointCloudAnalysis
         // Faded out-of-range regions.
         float minX = ValueToX(vmin, w);
         float maxX = ValueToX(vmax, w);
-        var fadeBrush = Eto.Drawing.Color.FromArgb(110, 110, 110, 90);
+        var fadeColor = Eto.Drawing.Color.FromArgb(110, 110, 110, 90);
         if (minX > 0f)
-          g.FillRectangle(fadeBrush, 0, 0, minX, h);
+          g.FillRectangle(fadeColor, 0, 0, minX, h);
         if (maxX < w)
-          g.FillRectangle(fadeBrush, maxX, 0, w - maxX, h);
+          g.FillRectangle(fadeColor, maxX, 0, w - maxX, h);
 
         // Range handles (contrasting lines + a small grab tag at the top).
-        g.DrawLine(panelColor, minX, 0, minX, h);
-        g.DrawLine(panelColor, maxX, 0, maxX, h);
-        g.FillRectangle(panelColor, minX - 3f, 0, 6f, 9f);
-        g.FillRectangle(panelColor, maxX - 3f, 0, 6f, 9f);
+        g.DrawLine(handleColor, minX, 0, minX, h);
+        g.DrawLine(handleColor, maxX, 0, maxX, h);
+        g.FillRectangle(handleColor, minX - 3f, 0, 6f, 9f);
+        g.FillRectangle(handleColor, maxX - 3f, 0, 6f, 9f);
       }
 
       protected override void OnMouseDown(MouseEventArgs e)
