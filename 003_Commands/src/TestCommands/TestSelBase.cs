@@ -210,14 +210,14 @@ namespace Commands.TestCommands
             LoadSubObjectToggle();
 
             string key;
-            var gs = PromptForString("Enter text key", out key);
-            if (gs != Result.Success) return gs;
+            var gsResult = PromptForString("Enter text key", out key);
+            if (gsResult != Result.Success) return gsResult;
             Key = key;
             if (string.IsNullOrEmpty(Key)) return Result.Nothing;
 
             string value;
-            gs = PromptForString("Enter text value", out value);
-            if (gs != Result.Success) return gs;
+            gsResult = PromptForString("Enter text value", out value);
+            if (gsResult != Result.Success) return gsResult;
 
             // The toggle is saved only once both prompts have succeeded; canceling either prompt
             // loses the change.
