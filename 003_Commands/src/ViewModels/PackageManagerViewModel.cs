@@ -504,9 +504,9 @@ namespace Commands.ViewModels
       {
         try
         {
-          var icon = await _yak.Version.GetIconAsStream(ver.Name, ver.Number);
-          if (icon != null)
-            return new Icon(icon);
+          var iconStream = await _yak.Version.GetIconAsStream(ver.Name, ver.Number);
+          if (iconStream != null)
+            return new Icon(iconStream);
         }
         catch (Exception ex)
         {
