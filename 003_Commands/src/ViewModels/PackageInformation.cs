@@ -232,9 +232,9 @@ namespace Commands.ViewModels
                 var numberOfChars = TruncatedNumberOfCharacters;
                 // The card layout has more room, so it allows four times as many characters: 300
                 // instead of 75.
-                var showTruncatedDescription =
+                var useCardLayout =
                     PersistentSettings.RhinoAppSettings.GetBool("PackageManagerCardUi", false);
-                if (showTruncatedDescription)
+                if (useCardLayout)
                     numberOfChars = TruncatedNumberOfCharacters * 4;
 
                 var truncatedDescription = Description;
