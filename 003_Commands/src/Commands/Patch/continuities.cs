@@ -249,14 +249,14 @@ class GButton : UserInterfaceIcon, INotifyPropertyChanged
       var curve = Item.ObjRef?.Curve();
       if (curve is not null)
       {
-        var dir = _random.NextDouble();
+        var fraction = _random.NextDouble();
         // Maps the random value into 0.25–0.35 or 0.65–0.75 of the domain. This keeps the badge
         // off the curve's ends and middle, where neighbouring badges or edges meet. For example,
         // 0.1 gives 0.27 and 0.8 gives 0.71.
-        dir = dir < 0.5 ? 0.25 + dir * 0.2 : 0.65 + (dir - 0.5) * 0.2;
+        fraction = fraction < 0.5 ? 0.25 + fraction * 0.2 : 0.65 + (fraction - 0.5) * 0.2;
         var domain = curve.Domain;
 
-        var t = domain.ParameterAt(dir);
+        var t = domain.ParameterAt(fraction);
         point = curve.PointAt(t);
       }
     }
