@@ -91,13 +91,13 @@ namespace Commands.Commands.MultiMatch
             commandForm.Show();
 
             // Prompt for the input surface to adjust
-            var f2Result = new GetObject();
-            f2Result.GeometryFilter = ObjectType.Surface;
-            f2Result.SetCommandPrompt("Select surface to adjust");
-            var getRes = f2Result.Get();
+            var getSurface = new GetObject();
+            getSurface.GeometryFilter = ObjectType.Surface;
+            getSurface.SetCommandPrompt("Select surface to adjust");
+            var getRes = getSurface.Get();
             if (getRes == GetResult.Object)
             {
-                inputObjRef = f2Result.Object(0);
+                inputObjRef = getSurface.Object(0);
 
                 // Edited as a NURBS copy; the document object stays untouched until the final
                 // replace.
@@ -107,30 +107,30 @@ namespace Commands.Commands.MultiMatch
                 do
                 {
                     // get edge conditionals
-                    var f1Result = new GetObject();
-                    f1Result.GeometryFilter = ObjectType.Curve;
-                    f1Result.GeometryAttributeFilter = GeometryAttributeFilter.EdgeCurve;
-                    f1Result.SetCommandPrompt("Select edge to match");
+                    var getEdge = new GetObject();
+                    getEdge.GeometryFilter = ObjectType.Curve;
+                    getEdge.GeometryAttributeFilter = GeometryAttributeFilter.EdgeCurve;
+                    getEdge.SetCommandPrompt("Select edge to match");
                     // Accepting nothing lets Enter, or the OK button posting Nothing, end the edge
                     // loop with success.
-                    f1Result.AcceptNothing(true);
+                    getEdge.AcceptNothing(true);
                     // Pre-selection is off so an edge that is already selected is not taken again
                     // at every pass of the loop.
-                    f1Result.DisablePreSelect();
-                    f1Result.Get();
-                    var edgeResult = f1Result.Result();
+                    getEdge.DisablePreSelect();
+                    getEdge.Get();
+                    var edgeResult = getEdge.Result();
                     if (edgeResult == GetResult.Object)
                     { //Tethered continuity form triggers
                         // One tether per picked edge; picking the same edge twice adds a second
                         // tether and a second constraint.
-                        var edgeTether = new MultiMatchEdgeTether(f1Result.Object(0).Edge());
+                        var edgeTether = new MultiMatchEdgeTether(getEdge.Object(0).Edge());
                         // A continuity change on any edge panel recomputes and redraws the
                         // preview.
                         edgeTether.PropertyChanged += Tether_PropertyChanged;
 
                         // No need to do anything with the form, the binding context 
                         // makes all the magic happen
-                        var test = new MultiMatchTetheredForm(edgeTether);
+                        var edgeForm = new MultiMatchTetheredForm(edgeTether);
 
                         // Made visible before it is added so the bound form shows as soon as the
                         // preview is recomputed.
