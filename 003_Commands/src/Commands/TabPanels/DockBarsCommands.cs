@@ -16,7 +16,7 @@ namespace Commands.Commands.TabPanels
     protected override Result RunCommand(RhinoDoc doc, RunMode mode)
     {
       // Nothing is hidden unless the user answers yes to all three prompts.
-      if (!CloseAllExtensions.UseIsReallyReallySure())
+      if (!CloseAllExtensions.UserIsReallyReallySure())
         return Result.Cancel;
 
       bool recalcRequired = false;
@@ -57,7 +57,7 @@ namespace Commands.Commands.TabPanels
 
     protected override Result RunCommand(RhinoDoc doc, RunMode mode)
     {
-      if (!CloseAllExtensions.UseIsReallyReallySure())
+      if (!CloseAllExtensions.UserIsReallyReallySure())
         return Result.Cancel;
 
       bool recalcRequired = false;
@@ -88,7 +88,7 @@ namespace Commands.Commands.TabPanels
     /// Asks three yes/no questions, each defaulting to no; a cancel or a no at any step returns
     /// false.
     /// </summary>
-    public static bool UseIsReallyReallySure()
+    public static bool UserIsReallyReallySure()
     {
       bool yes1 = false;
       bool yes2 = false;
