@@ -225,9 +225,9 @@ namespace Eto.Drawing
         {
             // Converting to HSB and back means the channels can drift by rounding, even when the
             // new saturation equals the old one.
-            var temp = new ColorHSB(colour);
-            temp.S = saturation;
-            return temp.ToColor();
+            var hsb = new ColorHSB(colour);
+            hsb.S = saturation;
+            return hsb.ToColor();
         }
     }
 }
