@@ -131,18 +131,18 @@ namespace Commands.Commands.Patch
 
       if (ViewModel != null && ViewModel.Preview && ViewModel.Patch != null && !ViewModel.SelectingConstraints)
       {
-        var tmp = _previewColor;
+        var previewColor = _previewColor;
 
         // Matched parameterization switches the shade to the untrimmed colour.
         if (ViewModel.SupportsMatchedParameterization)
         {
-          tmp = this._untrimmedColor;
+          previewColor = this._untrimmedColor;
         }
 
         var obj = ViewModel.InputPatch?.Object();
         GetMaterialAndColor(obj, e, out var wireColor, out var material);
 
-        breps.Add(new PreviewBreps(ViewModel.Patch, material, tmp, -1));
+        breps.Add(new PreviewBreps(ViewModel.Patch, material, previewColor, -1));
       }
     }
 
@@ -161,17 +161,17 @@ namespace Commands.Commands.Patch
         {
           wireColor = ViewModel.InputPatch.Object().ObjectLayer(ViewModel.InputPatch.Document).Color;
         }
-        var tmp = _previewColor;
+        var previewColor = _previewColor;
 
         if (ViewModel.SupportsMatchedParameterization)
         {
-          tmp = this._untrimmedColor;
+          previewColor = this._untrimmedColor;
         }
         if (DrawWires)
         {
           foreach (Surface srf in ViewModel.Patch.Surfaces)
           {
-            e.Display.DrawSurface(srf, tmp, 1);
+            e.Display.DrawSurface(srf, previewColor, 1);
           }
           var indicator = DirectionIndicators(ViewModel.Patch);
           if (indicator.IsValid)
