@@ -1024,8 +1024,8 @@ namespace Commands.Commands.PointDeviationCommand
           tan = UsedPoints[i] - cp;
           var elevation = HairScale * tan.Length;
           tan.Unitize();
-          var temp = tan * elevation;
-          var p = temp + cp;
+          var hair = tan * elevation;
+          var p = hair + cp;
           // Points outside the proximity cone get no marker.
           if (DistanceAndAngles[i].Angle >= cos_out_angle)
           {
