@@ -111,11 +111,11 @@ namespace Commands.Commands
     {
       get
       {
-        var name = ConstPointer;
+        var ptrAny = ConstPointer;
         using (var sh = new Rhino.Runtime.InteropWrappers.StringHolder())
         {
           var ptrSh = sh.NonConstPointer();
-          UnsafeNativeMethods.CRhinoInsertCommandArgs_GetString(name, ptrSh, UnsafeNativeMethods.InsertCommandArgsStringConsts.BlockName);
+          UnsafeNativeMethods.CRhinoInsertCommandArgs_GetString(ptrAny, ptrSh, UnsafeNativeMethods.InsertCommandArgsStringConsts.BlockName);
           m_block_name = sh.ToString();
         }
         return m_block_name;
