@@ -467,9 +467,9 @@ public class SetHatchBaseAndRotationCommand : Command
             // size at any zoom. The tails then extend 75% further.
             var loc_screen = new Point3d(GripLocation);
             loc_screen.Transform(world_to_screen);
-            var label_world = new Point3d(loc_screen.X + GripRadius + 4, loc_screen.Y, loc_screen.Z);
-            label_world.Transform(screen_to_world);
-            var cross_half = (label_world - GripLocation).Length;
+            var cross_end_world = new Point3d(loc_screen.X + GripRadius + 4, loc_screen.Y, loc_screen.Z);
+            cross_end_world.Transform(screen_to_world);
+            var cross_half = (cross_end_world - GripLocation).Length;
             var tail_extension = cross_half * 0.75;
             var cross_axes = new[] { m_plane.XAxis, m_plane.YAxis };
             foreach (var axis in cross_axes)
