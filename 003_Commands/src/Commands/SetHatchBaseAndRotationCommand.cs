@@ -439,14 +439,14 @@ public class SetHatchBaseAndRotationCommand : Command
         protected override bool IsMouseOver(MouseState mouse)
         {
             // A redraw is forced only when the hover state changes, not on every mouse move.
-            var was_over = base.IsMouseOver(mouse);
-            if (was_over != m_mouse_over)
+            var is_over = base.IsMouseOver(mouse);
+            if (is_over != m_mouse_over)
             {
-                m_mouse_over = was_over;
+                m_mouse_over = is_over;
                 m_doc.Views.Redraw();
             }
 
-            return was_over;
+            return is_over;
         }
 
         protected override void OnDraw(DrawEventArgs args)
@@ -677,14 +677,14 @@ public class SetHatchBaseAndRotationCommand : Command
 
         protected override bool IsMouseOver(MouseState mouse)
         {
-            var was_over = base.IsMouseOver(mouse);
-            if (was_over != m_mouse_over)
+            var is_over = base.IsMouseOver(mouse);
+            if (is_over != m_mouse_over)
             {
-                m_mouse_over = was_over;
+                m_mouse_over = is_over;
                 m_doc.Views.Redraw();
             }
 
-            return was_over;
+            return is_over;
         }
 
         protected override void OnDraw(DrawEventArgs args)
