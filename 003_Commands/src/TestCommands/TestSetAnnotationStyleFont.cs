@@ -244,20 +244,20 @@ namespace Commands.TestCommands
       if (seedReplacementPicker)
       {
         // Takes the first group whose font is non-null, installed or not.
-        var firstInstalled = groups
+        var firstFont = groups
           .Select(g => g.First().Font)
           .FirstOrDefault(f => f is not null);
 
         // Fall back to Rhino's default annotation font when no group has a
         // source font, so the picker still has something sensible.
-        firstInstalled ??= Functions.DefaultRhinoFont;
+        firstFont ??= Functions.DefaultRhinoFont;
 
-        if (firstInstalled is not null)
+        if (firstFont is not null)
         {
-          m_quartetDropDown.SelectedKey = firstInstalled.QuartetName;
-          m_boldBtn.Checked = firstInstalled.Bold;
-          m_italicBtn.Checked = firstInstalled.Italic;
-          m_underlineBtn.Checked = firstInstalled.Underlined;
+          m_quartetDropDown.SelectedKey = firstFont.QuartetName;
+          m_boldBtn.Checked = firstFont.Bold;
+          m_italicBtn.Checked = firstFont.Italic;
+          m_underlineBtn.Checked = firstFont.Underlined;
         }
       }
     }
