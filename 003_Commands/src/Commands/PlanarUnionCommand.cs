@@ -135,7 +135,7 @@ namespace Commands.Commands
       // Only the first pick decides whether the output is hatches, and its pattern, rotation and
       // scale are reused for every result.
       var firstHatch = go.Object(0).Hatch();
-      bool anyHatch = firstHatch != null;
+      bool firstIsHatch = firstHatch != null;
 
       for (int i = 0; i < go.ObjectCount; i++)
       {
@@ -179,7 +179,7 @@ namespace Commands.Commands
       for (int i = 0; i < objsToDelete.Count; i++)
         doc.Objects.Delete(objsToDelete[i]);
 
-      if (anyHatch)
+      if (firstIsHatch)
       {
         for (int i = 0; i < unionBreps.Length; i++)
         {
