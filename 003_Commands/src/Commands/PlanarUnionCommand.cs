@@ -154,7 +154,7 @@ namespace Commands.Commands
       if (breps.Count < 2)
         return Rhino.Commands.Result.Nothing;
 
-      Point3d texturePoint;
+      Point3d midPoint;
       Vector3d[] param;
 
       // The union plane passes through the middle of the first face's domain along its normal;
@@ -165,8 +165,8 @@ namespace Commands.Commands
       var normal = srf.NormalAt(u, v);
 
       Rhino.Geometry.Plane plane;
-      if (srf.Evaluate(u, v, 0, out texturePoint, out param))
-        plane = new Rhino.Geometry.Plane(texturePoint, normal);
+      if (srf.Evaluate(u, v, 0, out midPoint, out param))
+        plane = new Rhino.Geometry.Plane(midPoint, normal);
       else
         plane = Rhino.Geometry.Plane.WorldXY;
 
