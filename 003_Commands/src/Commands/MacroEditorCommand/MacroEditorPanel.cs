@@ -134,8 +134,8 @@ namespace Commands.Commands.MacroEditorCommand
 
     public void RunMacro()
     {
-      var macro = SanatizeMacroString(MacroText);
-      var selected_running_macro = SanatizeMacroString(SelectedText);
+      var macro = SanitizeMacroString(MacroText);
+      var selected_running_macro = SanitizeMacroString(SelectedText);
       // A selection that is empty or only whitespace falls back to the whole macro; if both are
       // blank nothing runs.
       var run_macro = string.IsNullOrWhiteSpace(selected_running_macro) ? macro : selected_running_macro;
@@ -165,7 +165,7 @@ namespace Commands.Commands.MacroEditorCommand
     /// <summary>
     /// Null gives an empty string; carriage returns become newlines, so "a\r\nb" becomes "a\n\nb".
     /// </summary>
-    string SanatizeMacroString(string str) => str?.Trim().Replace("\r", "\n") ?? String.Empty;
+    string SanitizeMacroString(string str) => str?.Trim().Replace("\r", "\n") ?? String.Empty;
 
     public void ClearMacro()
     {
