@@ -101,11 +101,11 @@ namespace Commands.Commands.Patch
 				{
 					if (boundaryEdge.ObjRef?.Curve() is BrepEdge edge)
 					{
-						Brep brepEdge = edge.Brep;
+						Brep edgeBrep = edge.Brep;
 
 						foreach (int index in edge.AdjacentFaces())
 						{
-							BrepFace face = brepEdge.Faces[index];
+							BrepFace face = edgeBrep.Faces[index];
 							faces.Add(face.DuplicateFace(duplicateMeshes: false));
 						}
 					}
