@@ -61,14 +61,14 @@ namespace Commands.Commands
       var dot = viewmodel.CreateDotFromCurrentState(null);
       using (var gp = new GetPoint())
       {
-        // The preview dot follows the cursor; its fill is white on dark object colors and black on
+        // The preview dot follows the cursor; its text is white on dark object colors and black on
         // light ones, with 0.65 brightness as the cutoff.
         gp.DynamicDraw += (sender, e) =>
         {
           dot.Point = e.CurrentPoint;
-          var textcolor = e.Display.DisplayPipelineAttributes.ObjectColor;
-          var dotcolor = textcolor.GetBrightness() < 0.65 ? System.Drawing.Color.White : System.Drawing.Color.Black;
-          e.Display.DrawDot(dot, textcolor, dotcolor, dotcolor);
+          var dotcolor = e.Display.DisplayPipelineAttributes.ObjectColor;
+          var textcolor = dotcolor.GetBrightness() < 0.65 ? System.Drawing.Color.White : System.Drawing.Color.Black;
+          e.Display.DrawDot(dot, dotcolor, textcolor, textcolor);
         };
         gp.Get();
         if (gp.CommandResult() != Result.Success)
