@@ -99,7 +99,7 @@ namespace RhinoCodeEditor.Editor.Properties
 
             // Intersection keeps a flag only where both sides agree; a disagreement becomes null,
             // meaning unspecified.
-            var options = new WorkspaceOptions
+            return new WorkspaceOptions
             {
                 ShowBrowser = right.ShowBrowser == left.ShowBrowser ? left.ShowBrowser : default,
                 ShowConsole = right.ShowConsole == left.ShowConsole ? left.ShowConsole : default,
@@ -108,8 +108,6 @@ namespace RhinoCodeEditor.Editor.Properties
                 EditorTheme = left.EditorTheme & right.EditorTheme,
                 EditorLayout = left.EditorLayout & right.EditorLayout
             };
-
-            return options;
         }
 
         /// <summary>
@@ -125,7 +123,7 @@ namespace RhinoCodeEditor.Editor.Properties
 
             // Union lets the right side win for each flag, falling back to the left when the right
             // is unspecified.
-            var options = new WorkspaceOptions
+            return new WorkspaceOptions
             {
                 ShowBrowser = right.ShowBrowser ?? left.ShowBrowser,
                 ShowConsole = right.ShowConsole ?? left.ShowConsole,
@@ -135,8 +133,6 @@ namespace RhinoCodeEditor.Editor.Properties
                 EditorTheme = left.EditorTheme | right.EditorTheme,
                 EditorLayout = left.EditorLayout | right.EditorLayout
             };
-
-            return options;
         }
 
         /// <summary>
@@ -152,7 +148,7 @@ namespace RhinoCodeEditor.Editor.Properties
 
             // For the flags this resolves the same as union: the right value if set, else the
             // left.
-            var options = new WorkspaceOptions
+            return new WorkspaceOptions
             {
                 ShowBrowser = right.ShowBrowser ?? right.ShowBrowser ?? left.ShowBrowser,
                 ShowConsole = right.ShowConsole ?? right.ShowConsole ?? left.ShowConsole,
@@ -160,8 +156,6 @@ namespace RhinoCodeEditor.Editor.Properties
                 EditorTheme = left.EditorTheme ^ right.EditorTheme,
                 EditorLayout = left.EditorLayout ^ right.EditorLayout
             };
-
-            return options;
         }
 
         /// <summary>
