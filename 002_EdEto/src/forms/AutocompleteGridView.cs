@@ -47,16 +47,16 @@ namespace Ed.Eto.forms
         {
             if (HasUnfilteredCompletionItems)
             {
-                var nonfilteredItems = (resetFilter ? completionItems : filteredCompletionItems)
+                var matchingItems = (resetFilter ? completionItems : filteredCompletionItems)
                     .Where(ci => ci.label.StartsWith(startWithText, StringComparison.OrdinalIgnoreCase))
                     .ToList();
 
                 // If no item matches, the visible list is emptied but the full list is kept, so a
                 // later reset filter can restore matches.
-                if (nonfilteredItems.Count > 0)
+                if (matchingItems.Count > 0)
                 {
                     this.filteredCompletionItems.Clear();
-                    foreach (var item in nonfilteredItems)
+                    foreach (var item in matchingItems)
                     {
                         this.filteredCompletionItems.Add(item);
                     }
