@@ -35,12 +35,12 @@ namespace Ed.Eto.forms
             var fnt_regular = new Font(SystemFont.Default, 12);
             var fnt_bold_param = new Font(fnt_regular.Family, 12, FontStyle.Bold);
 
-            var ft_signature_open_paren = new FormattedText
+            var ft_signature_space = new FormattedText
             {
                 Font = fnt_regular,
                 Text = " "
             };
-            var ft_signature_open_paren2 = new FormattedText
+            var ft_signature_open_paren = new FormattedText
             {
                 Font = fnt_regular,
                 Text = "("
