@@ -36,7 +36,7 @@ namespace UrlHistoryLibrary
         public class STATURLEnumerator
         {
             IEnumSTATURL enumerator;
-            Int32 index;
+            Int32 fetched;
 
             public STATURLEnumerator(IEnumSTATURL t_enumerator)
             {
@@ -48,8 +48,8 @@ namespace UrlHistoryLibrary
             /// </summary>
             public bool GetNext(ref STATURL url)
             {
-                enumerator.Next(1, ref url, out index);
-                if (index == 0)
+                enumerator.Next(1, ref url, out fetched);
+                if (fetched == 0)
                     return false;
                 return true;
             }
