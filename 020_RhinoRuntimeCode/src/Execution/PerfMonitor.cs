@@ -92,10 +92,10 @@ public class PerfMonitor
 		var mean = times.Average();
 
 		// Perform the Sum of (value-avg)_2_2. Then Average it.
-		var stdValue = times.Average(ms => Math.Pow(ms - mean, 2));
+		var variance = times.Average(ms => Math.Pow(ms - mean, 2));
 
 		// Put it back to TimeSpan
-		var stdDevMs = Math.Sqrt(stdValue);
+		var stdDevMs = Math.Sqrt(variance);
 
 		// Population deviation, dividing by n: 10 ms and 20 ms give a mean of 15 ms and a
 		// deviation of 5 ms.
