@@ -17,7 +17,7 @@ namespace Rhino.Runtime.Code.Storage
         {
             // Sub-second ticks are dropped and Kind is kept. Example: 10:15:30.750 removes
             // 7,500,000 ticks and becomes 10:15:30.000.
-            _timestamp = new DateTime(timestamp.Ticks - (timestamp.Ticks % 10000000L), timestamp.Kind);
+            _timestamp = new DateTime(timestamp.Ticks - (timestamp.Ticks % TimeSpan.TicksPerSecond), timestamp.Kind);
         }
 
         public DateTime Date => _timestamp.Date;
