@@ -77,7 +77,7 @@ public static class LanguageLibraryExtensions
     }
     else
     {
-      if (RhinoCode.Stage.LanguageLibraries.TryStage(library, context, out var libraryDir, out var moduleDir))
+      if (RhinoCode.Stage.LanguageLibraries.TryStage(library, context, out var stageId, out var moduleDir))
       {
         // The directory must exist before WriteAllBytes creates the file.
         moduleDir.EnsureDirectory();

@@ -49,7 +49,7 @@ namespace Rhino.Runtime.Code.Languages
             if (RhinoCode.Stage.LanguageLibraries.TryFindStage(this, context, out CompileReference cr)) //check context staging
                 return cr;
 
-            if (RhinoCode.Stage.LanguageLibraries.TryStage(this, context, out string staging, out string root))
+            if (RhinoCode.Stage.LanguageLibraries.TryStage(this, context, out string stageId, out string root))
             {
                 // Files are written under the staging root in a folder named after this module.
                 var target = Path.Combine(root.ToString(), Name); //get staging root + name
