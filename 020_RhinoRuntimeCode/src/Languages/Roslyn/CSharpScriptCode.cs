@@ -56,8 +56,8 @@ namespace Rhino.Runtime.Code.Languages.Roslyn
       foreach (var output in Outputs)
         source.AppendLine($"    __outputs[\"{output.Name}\"] = {output.Name};");
       source.AppendLine("  }");
-      foreach (var type in typeSources)
-        source.AppendLine(type);
+      foreach (var typeSource in typeSources)
+        source.AppendLine(typeSource);
       source.AppendLine("#line default");
       source.AppendLine("}");
       return source.ToString();
