@@ -247,11 +247,11 @@ namespace IOComponents.Rhinoceros.Annotations
 			if (!curve.IsClosed) return false;
 
 			var domain = curve.Domain;
-			var lowT = Math.Min(Math.Abs(domain.T0 - t0), Math.Abs(domain.T1 - t0));
-			var midT = Math.Min(Math.Abs(domain.T0 - t1), Math.Abs(domain.T1 - t1));
-			if (lowT > RhinoMath.ZeroTolerance) return false;
+			var t0EndDistance = Math.Min(Math.Abs(domain.T0 - t0), Math.Abs(domain.T1 - t0));
+			var t1EndDistance = Math.Min(Math.Abs(domain.T0 - t1), Math.Abs(domain.T1 - t1));
+			if (t0EndDistance > RhinoMath.ZeroTolerance) return false;
 
-			if (midT > RhinoMath.ZeroTolerance) return false;
+			if (t1EndDistance > RhinoMath.ZeroTolerance) return false;
 
 			return true;
 		}
