@@ -80,12 +80,12 @@ namespace IOComponents.Rhinoceros.Baker
 			authorityId = null;
 			branch = int.MinValue;
 
-			if (userDictionary.TryGetString(ModelContentEnabler.TrackingKeyField, out string sBranch))
+			if (userDictionary.TryGetString(ModelContentEnabler.TrackingKeyField, out string trackingValue))
 			{
 				// The stored record is "authority\nbranch"; a record without a newline yields only
 				// the authority and leaves branch at int.MinValue, as does a branch that fails to
 				// parse. Returns true whenever the key exists, even if unparsable.
-				string[] split = sBranch.Split('\n');
+				string[] split = trackingValue.Split('\n');
 
 				if (split.Length > 0)
 					authorityId = split[0];
@@ -152,9 +152,9 @@ namespace IOComponents.Rhinoceros.Baker
 
 			// Same "authority\nbranch" layout as model components, stored in the content's field
 			// list.
-			if (content.Fields.TryGetValue(ModelContentEnabler.TrackingKeyField, out string sBranch))
+			if (content.Fields.TryGetValue(ModelContentEnabler.TrackingKeyField, out string trackingValue))
 			{
-				string[] split = sBranch.Split('\n');
+				string[] split = trackingValue.Split('\n');
 
 				if (split.Length > 0)
 					authorityId = split[0];
@@ -227,9 +227,9 @@ namespace IOComponents.Rhinoceros.Baker
 
 			// Views keep the tag as a user string on their main viewport; a missing string returns
 			// null and means untracked.
-			if (view.MainViewport.GetUserString(ModelContentEnabler.TrackingKeyField) is string sBranch)
+			if (view.MainViewport.GetUserString(ModelContentEnabler.TrackingKeyField) is string trackingValue)
 			{
-				string[] split = sBranch.Split('\n');
+				string[] split = trackingValue.Split('\n');
 
 				if (split.Length > 0)
 					authorityId = split[0];
@@ -256,8 +256,8 @@ namespace IOComponents.Rhinoceros.Baker
 		public static bool IsTrackedBy(this RhinoView view, string record)
 		{
 			return
-				view.MainViewport.GetUserString(ModelContentEnabler.TrackingKeyField) is string sBranch &&
-				Utility.LikeOperator(sBranch, record);
+				view.MainViewport.GetUserString(ModelContentEnabler.TrackingKeyField) is string trackingValue &&
+				Utility.LikeOperator(trackingValue, record);
 		}
 
 		/// <summary>
