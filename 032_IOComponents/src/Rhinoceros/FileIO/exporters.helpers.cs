@@ -96,8 +96,8 @@ namespace IOComponents.Rhinoceros.FileIO
                 {
                     document.Views.DefaultViewLayout();
                     var boundingBox = document.Objects.BoundingBoxVisible;
-                    foreach (var viewPort in document.Views.GetStandardRhinoViews())
-                        viewPort.MainViewport.ZoomBoundingBox(boundingBox);
+                    foreach (var view in document.Views.GetStandardRhinoViews())
+                        view.MainViewport.ZoomBoundingBox(boundingBox);
                     
                     // The first perspective view gets the shaded display mode and becomes the
                     // active view.
