@@ -240,7 +240,7 @@ namespace IOComponents.Rhinoceros.Annotations
                     // Projection keeps the curvature circle in the mark's plane. If projection
                     // fails, the unprojected curve is used.
                     curve = Curve.ProjectToPlane(curve, centermarkPlane) ?? curve;
-                    Point3d center = curve.PointAt(parameter.Value);
+                    Point3d point = curve.PointAt(parameter.Value);
                     Vector3d tan = curve.TangentAt(parameter.Value);
                     Vector3d curvature = curve.CurvatureAt(parameter.Value);
                     double length = curvature.Length;
@@ -260,10 +260,10 @@ namespace IOComponents.Rhinoceros.Annotations
                     // Curvature vector k has length 1/R. k/|k|² points to the centre with length
                     // R, so the doubled point lies diametrically opposite. For example, R = 2
                     // gives |k| = 0.5, k/0.25 of length 2, and an opposite point 4 away.
-                    Vector3d center_tan = curvature / (length * length);
+                    Vector3d toCenter = curvature / (length * length);
                     // The circle through a point, with a tangent, and through the opposite point
                     // is the osculating circle.
-                    Circle curvature_circle = new Circle(center, tan, center + center_tan * 2.0);
+                    Circle curvature_circle = new Circle(point, tan, point + toCenter * 2.0);
                     value = new Centermark(plane ?? curvature_circle.Plane, curve, parameter.Value);
                 }
                 else
