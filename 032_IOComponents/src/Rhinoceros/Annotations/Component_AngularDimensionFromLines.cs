@@ -176,7 +176,7 @@ namespace IOComponents.Rhinoceros.Annotations
                 {
                     // The cross product is the normal of the angle; it is zero when the lines are
                     // parallel, and then the plane from above stays unchanged.
-                    var dx = Vector3d.CrossProduct(lineA.Value.Direction, lineB.Value.Direction);
+                    var normal = Vector3d.CrossProduct(lineA.Value.Direction, lineB.Value.Direction);
 
                     var v0 = lineA.Value.To - pln.Origin;
                     // The tolerance 2.3283064365386963E-10 is 2^-32; it is used both for the
@@ -184,19 +184,19 @@ namespace IOComponents.Rhinoceros.Annotations
                     var v1 = GH_AnnotationBase.PerpVector(v0, Rhino.RhinoMath.ZeroTolerance);
                     var v2 = Vector3d.CrossProduct(v0, v1);
 
-                    dx.Unitize();
+                    normal.Unitize();
 
-                    if (!dx.IsZero)
+                    if (!normal.IsZero)
                     {
                         // A normal with almost no Z means the angle lies in a vertical plane;
                         // there the Y axis is built from the normal crossed with world X, and its
                         // sign follows v1 so the plane faces a consistent way.
-                        if (Math.Abs(dx.Z) < Rhino.RhinoMath.ZeroTolerance)
+                        if (Math.Abs(normal.Z) < Rhino.RhinoMath.ZeroTolerance)
                         {
                             v1.Unitize();
 
-                            var t = v1 * dx;
-                            var v = Vector3d.CrossProduct(dx, Vector3d.XAxis);
+                            var t = v1 * normal;
+                            var v = Vector3d.CrossProduct(normal, Vector3d.XAxis);
                             pln = new Plane(pln.Origin, lineA.Value.Direction, t < 0.0 ? v : -v);
                         }
                         else
@@ -206,7 +206,7 @@ namespace IOComponents.Rhinoceros.Annotations
                             // line A.
                             v2.Unitize();
 
-                            var t = v2 * dx;
+                            var t = v2 * normal;
                             var v = lineB.Value.Direction;
                             pln = new Plane(pln.Origin, lineA.Value.Direction, t > 0.0 ? v : -v);
                         }
