@@ -216,7 +216,7 @@ namespace IOComponents.Rhinoceros.Render
                 // Scale factor between the model units and metres. It multiplies the scattering
                 // radius value and amount, and the displacement amount, so those inputs are
                 // unit-aware. When the model is in metres the factor is 1.
-                double zero_1_inOneUnit = LengthUnit.Scale(modelUnits, LengthUnit.Meters);
+                double metersPerModelUnit = LengthUnit.Scale(modelUnits, LengthUnit.Meters);
                 
                 // A null name keeps the existing material's name.
                 if (name != default)
@@ -279,11 +279,11 @@ namespace IOComponents.Rhinoceros.Render
                     // brightness, so white gives 1 times the factor.
                     if (subsurfaceScatteringRadius.Number is double sssr)
                     {
-                        attributes.RenderMaterial?.Fields.Set("pbr-subsurface-scattering-radius", sssr * zero_1_inOneUnit);
+                        attributes.RenderMaterial?.Fields.Set("pbr-subsurface-scattering-radius", sssr * metersPerModelUnit);
                     }
                     else if (subsurfaceScatteringRadius.Color is Color4f ssrc)
                     {
-                        attributes.RenderMaterial?.Fields.Set("pbr-subsurface-scattering-radius", ssrc.AsSystemColor().GetBrightness() * zero_1_inOneUnit);
+                        attributes.RenderMaterial?.Fields.Set("pbr-subsurface-scattering-radius", ssrc.AsSystemColor().GetBrightness() * metersPerModelUnit);
                     }
 
                     if (subsurfaceScatteringRadius.Texture != default)
@@ -301,7 +301,7 @@ namespace IOComponents.Rhinoceros.Render
                         // The radius amount is scaled by the unit factor and then turned into a
                         // percentage, without clamping. For example, an amount of 0.5 with a
                         // factor of 1 gives 50.
-                        attributes.RenderMaterial?.SetChildSlotAmount("pbr-subsurface-scattering-radius", subsurfaceScatteringRadius.Amount.Value * zero_1_inOneUnit * 100, RenderContent.ChangeContexts.Program);
+                        attributes.RenderMaterial?.SetChildSlotAmount("pbr-subsurface-scattering-radius", subsurfaceScatteringRadius.Amount.Value * metersPerModelUnit * 100, RenderContent.ChangeContexts.Program);
                     }
                 }
 
@@ -471,7 +471,7 @@ namespace IOComponents.Rhinoceros.Render
                     {
                         // The displacement amount is scaled by the unit factor instead of clamped.
                         // With a factor of 1, an amount of 0.2 gives 20.
-                        attributes.RenderMaterial?.SetChildSlotAmount("pbr-displacement", displacement.Amount.Value * zero_1_inOneUnit * 100, RenderContent.ChangeContexts.Program);
+                        attributes.RenderMaterial?.SetChildSlotAmount("pbr-displacement", displacement.Amount.Value * metersPerModelUnit * 100, RenderContent.ChangeContexts.Program);
                     }
                 }
 
