@@ -68,12 +68,12 @@ namespace IOComponents.Rhinoceros.Annotations
                 RhinoDoc doc = null;
                 // When the annotation came from a document object, that object's document is used
                 // so fields refer to the right model. Otherwise the active document is used.
-                if (goo is IGH_GeometricGooWithObjRef objRef)
+                if (goo is IGH_GeometricGooWithObjRef referencedGoo)
                 {
-                    using (var objRefPtr = objRef.GetObjRef())
+                    using (var objRef = referencedGoo.GetObjRef())
                     {
-                        if (objRefPtr != null)
-                            doc = objRefPtr.Document;
+                        if (objRef != null)
+                            doc = objRef.Document;
                     }
                 }
                 // If formatting fails, the result is whatever TryFormat left in result.
