@@ -136,23 +136,23 @@ namespace IOComponents.Rhinoceros.Annotations
 
         protected override void SolveInstance(IGH_DataAccess DA)
         {
-            int id;
+            int index;
 
-            id = 0;
+            index = 0;
             // Inputs are read in the order of the inputs array; any read that fails ends the solve
             // with no outputs. Optional inputs come back null when absent, which below means
             // "leave as is".
-            if (!TryGetData(DA, inputs[id++].Param.Name, out IGH_GeometricGoo geometric))
+            if (!TryGetData(DA, inputs[index++].Param.Name, out IGH_GeometricGoo geometric))
                 return;
-            if (!TryGetData(DA, inputs[id++].Param.Name, out string text))
+            if (!TryGetData(DA, inputs[index++].Param.Name, out string text))
                 return;
-            if (!TryGetData(DA, inputs[id++].Param.Name, out bool? textOriented))
+            if (!TryGetData(DA, inputs[index++].Param.Name, out bool? textOriented))
                 return;
-            if (!TryGetData(DA, inputs[id++].Param.Name, out Point3d? textLocation))
+            if (!TryGetData(DA, inputs[index++].Param.Name, out Point3d? textLocation))
                 return;
-            if (!TryGetData(DA, inputs[id++].Param.Name, out bool? wrapping))
+            if (!TryGetData(DA, inputs[index++].Param.Name, out bool? wrapping))
                 return;
-            if (!TryGetData(DA, inputs[id++].Param.Name, out double? wrappingWidth))
+            if (!TryGetData(DA, inputs[index++].Param.Name, out double? wrappingWidth))
                 return;
 
 
@@ -330,13 +330,13 @@ namespace IOComponents.Rhinoceros.Annotations
                 {
                     // Outputs are addressed by name in the same order as the definitions, so
                     // reordering the outputs array must keep this sequence in step.
-                    id = 0;
-                    TrySetData(DA, outputs[id++].Param.Name, () => annotationBase);
-                    TrySetData(DA, outputs[id++].Param.Name, () => annotationBase.PlainText);
-                    TrySetData(DA, outputs[id++].Param.Name, () => textOriented);
-                    TrySetData(DA, outputs[id++].Param.Name, () => textLocation);
-                    TrySetData(DA, outputs[id++].Param.Name, () => annotationBase.Value.TextIsWrapped);
-                    TrySetData(DA, outputs[id++].Param.Name, () => annotationBase.Value.FormatWidth);
+                    index = 0;
+                    TrySetData(DA, outputs[index++].Param.Name, () => annotationBase);
+                    TrySetData(DA, outputs[index++].Param.Name, () => annotationBase.PlainText);
+                    TrySetData(DA, outputs[index++].Param.Name, () => textOriented);
+                    TrySetData(DA, outputs[index++].Param.Name, () => textLocation);
+                    TrySetData(DA, outputs[index++].Param.Name, () => annotationBase.Value.TextIsWrapped);
+                    TrySetData(DA, outputs[index++].Param.Name, () => annotationBase.Value.FormatWidth);
                 }
             }
             else
