@@ -108,7 +108,7 @@ namespace IOComponents.Rhinoceros.Render
                 case RenderTexture texture:
                     // A texture is wrapped in a new picture material under the "bitmap-texture"
                     // child slot, and the material takes the texture's name.
-                    var material2 = RenderContentType.NewContentFromTypeId(ContentUuids.PictureMaterialType) as RenderMaterial;
+                    var pictureMaterial = RenderContentType.NewContentFromTypeId(ContentUuids.PictureMaterialType) as RenderMaterial;
                     // Only a texture with no name gets the file name and size from the image. A
                     // named texture keeps whatever projection and size it already carries.
                     if (string.IsNullOrEmpty(texture.Name))
@@ -130,12 +130,12 @@ namespace IOComponents.Rhinoceros.Render
                             }
                     }
 
-                    material2.Name = texture.Name;
-                    material2.SetChild(texture, "bitmap-texture");
+                    pictureMaterial.Name = texture.Name;
+                    pictureMaterial.SetChild(texture, "bitmap-texture");
 
                     {
                         int outdex = 0;
-                        DA.SetData(outputs[outdex++].Param.Name, new ModelRenderMaterial(material2));
+                        DA.SetData(outputs[outdex++].Param.Name, new ModelRenderMaterial(pictureMaterial));
                     }
 
                     break;
