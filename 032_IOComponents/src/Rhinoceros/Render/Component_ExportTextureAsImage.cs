@@ -182,14 +182,14 @@ namespace IOComponents.Rhinoceros.Render
             export = export ?? ((CustomAttributes)this.Attributes).Pressed;
             if (export.HasValue && export.Value && !(texture is null))
             {
-                var destinationFilePath = new System.IO.FileInfo(filePath);
+                var destinationFile = new System.IO.FileInfo(filePath);
                 // Existing files are left alone unless Overwrite is true. A null Overwrite counts
                 // as false.
-                if (!overwrite.GetValueOrDefault() && destinationFilePath.Exists)
+                if (!overwrite.GetValueOrDefault() && destinationFile.Exists)
                 {
                     AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, $"'{filePath}' already exists");
                 }
-                else if (destinationFilePath.Exists && destinationFilePath.IsReadOnly)
+                else if (destinationFile.Exists && destinationFile.IsReadOnly)
                 {
                     AddRuntimeMessage(GH_RuntimeMessageLevel.Error, $"File {filePath} is marked a read-only.");
                 }
