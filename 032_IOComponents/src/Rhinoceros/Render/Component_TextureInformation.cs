@@ -44,7 +44,7 @@ namespace IOComponents.Rhinoceros.Render
             // The texture is optional, so a failed read only stops the solve when TryGetData
             // itself reports failure; a null texture can still continue and be built from fresh
             // attributes below.
-            if (!TryGetData(DA, inputs[i++].Param.Name, out ModelRenderTexture moduleRenderTexture))
+            if (!TryGetData(DA, inputs[i++].Param.Name, out ModelRenderTexture texture))
                 return;
 
             TryGetData(DA, inputs[i++].Param.Name, out string name);
@@ -62,29 +62,29 @@ namespace IOComponents.Rhinoceros.Render
                 // Edits go onto a copy of the attributes, so the incoming texture is left
                 // unchanged; with no input texture a new one is created from default attributes
                 // plus the given name or notes.
-                var att = moduleRenderTexture?.ToAttributes() ?? new ModelRenderTexture.Attributes();
+                var att = texture?.ToAttributes() ?? new ModelRenderTexture.Attributes();
                 if (name is string) att.Name = name;
                 if (notes is string) att.Notes = notes;
 
                 // If the attributes do not produce a ModelRenderTexture this yields null and no
                 // outputs are set.
-                moduleRenderTexture = att.ToModelData() as ModelRenderTexture;
+                texture = att.ToModelData() as ModelRenderTexture;
             }
 
-            if (moduleRenderTexture is ModelRenderTexture)
+            if (texture is ModelRenderTexture)
             {
                 // The output index restarts so outputs are filled in declaration order: texture,
                 // name, notes, width, height, depth.
                 i = 0;
-                TrySetData(DA, outputs[i++].Param.Name, () => moduleRenderTexture);
-                TrySetData(DA, outputs[i++].Param.Name, () => moduleRenderTexture.Name);
-                TrySetData(DA, outputs[i++].Param.Name, () => moduleRenderTexture.Notes);
+                TrySetData(DA, outputs[i++].Param.Name, () => texture);
+                TrySetData(DA, outputs[i++].Param.Name, () => texture.Name);
+                TrySetData(DA, outputs[i++].Param.Name, () => texture.Notes);
                 // Width, height and depth are null when there is no render texture or it reports
                 // no pixel size; for example a 512 by 256 flat image gives Item1 512 and Item2
                 // 256, with Item3 the depth used by 3D textures.
-                TrySetData(DA, outputs[i++].Param.Name, () => (moduleRenderTexture.Attribs as ModelRenderTexture.Attributes).RenderTexture is RenderTexture rt && rt.PixelSize2.HasValue ? rt.PixelSize2.Value.Item1 : default(int?));
-                TrySetData(DA, outputs[i++].Param.Name, () => (moduleRenderTexture.Attribs as ModelRenderTexture.Attributes).RenderTexture is RenderTexture rt && rt.PixelSize2.HasValue ? rt.PixelSize2.Value.Item2 : default(int?));
-                TrySetData(DA, outputs[i++].Param.Name, () => (moduleRenderTexture.Attribs as ModelRenderTexture.Attributes).RenderTexture is RenderTexture rt && rt.PixelSize2.HasValue ? rt.PixelSize2.Value.Item3 : default(int?));
+                TrySetData(DA, outputs[i++].Param.Name, () => (texture.Attribs as ModelRenderTexture.Attributes).RenderTexture is RenderTexture rt && rt.PixelSize2.HasValue ? rt.PixelSize2.Value.Item1 : default(int?));
+                TrySetData(DA, outputs[i++].Param.Name, () => (texture.Attribs as ModelRenderTexture.Attributes).RenderTexture is RenderTexture rt && rt.PixelSize2.HasValue ? rt.PixelSize2.Value.Item2 : default(int?));
+                TrySetData(DA, outputs[i++].Param.Name, () => (texture.Attribs as ModelRenderTexture.Attributes).RenderTexture is RenderTexture rt && rt.PixelSize2.HasValue ? rt.PixelSize2.Value.Item3 : default(int?));
             }
         }
     }
