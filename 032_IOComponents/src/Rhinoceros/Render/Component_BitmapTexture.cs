@@ -103,13 +103,13 @@ namespace IOComponents.Rhinoceros.Render
             // Reference comparison of the two values: the result is false only when both the
             // texture and the name are null, since a texture and a string can never be the same
             // object.
-            bool addRandomName = (object)texture != (object)name;
+            bool valid = (object)texture != (object)name;
 
             if (Params.Input.Count > 1)
             {
                 // With no texture and no name there is nothing to edit or to name, so a file path
                 // becomes the only way to create a texture.
-                if (!addRandomName && (string.IsNullOrEmpty(name) || Params.Input.Sum(x => x.VolatileDataCount) > 0))
+                if (!valid && (string.IsNullOrEmpty(name) || Params.Input.Sum(x => x.VolatileDataCount) > 0))
                 {
                     if (filePath == null)
                     {
