@@ -105,13 +105,13 @@ namespace IOComponents.Rhinoceros.Annotations
                         var p1 = r == 0.0 ? d.DefPoint2 : d.ArrowPoint2;
                         // Angles are taken from 2D points in the dimension plane, so Atan2 gives
                         // them relative to the plane X axis, in the range -pi to pi.
-                        var i = new Interval(Math.Atan2(p0.Y, p0.X), Math.Atan2(p1.Y, p1.X));
-                        if (i.T1 < i.T0)
-                            i.T1 += 2.0 * Math.PI;
+                        var angle = new Interval(Math.Atan2(p0.Y, p0.X), Math.Atan2(p1.Y, p1.X));
+                        if (angle.T1 < angle.T0)
+                            angle.T1 += 2.0 * Math.PI;
 
                         // The rebuilt arc has radius r, the dimension line distance, so a later
                         // nonzero offset is added on top of the current one.
-                        arc = new Arc(new Circle(d.Plane, r), i);
+                        arc = new Arc(new Circle(d.Plane, r), angle);
                     }
 
                     // An invalid plane cannot place the dimension, so the solve stops with an
