@@ -337,7 +337,7 @@ namespace IOComponents.Rhinoceros.Baker
                 {
                     // The branch for this run is RunCount - 1, matching the content this component
                     // stored at that index before.
-                    var root = new ContentBranch(CurrentContent(document), _AuthorityId, RunCount - 1);
+                    var branch = new ContentBranch(CurrentContent(document), _AuthorityId, RunCount - 1);
                     contentList = Params.IndexOfOutputParam("Content") >= 0 ? new List<IGH_ModelContent>() : null;
                     bakedList = Params.IndexOfOutputParam("Baked") >= 0 ? new List<IGH_ModelContent>() : null;
                     MeshingParameters meshingParams = null;
@@ -358,12 +358,12 @@ namespace IOComponents.Rhinoceros.Baker
 
                             if (type != ContentType.None)
                             {
-                                var stream = root?.ContentStream[(Int32)type];
+                                var stream = branch?.ContentStream[(Int32)type];
                                 // Only items without a ContentId take the next slot of their
                                 // type's stream. The n-th such object reuses the n-th object
                                 // stored previously. Items that already have an id get
                                 // Int32.MaxValue, which never matches a stored slot.
-                                var sourceIndex = item.ContentId == null ? root != null ? root.ContentIndex[(Int32)type]++ : Int32.MaxValue : Int32.MaxValue;
+                                var sourceIndex = item.ContentId == null ? branch != null ? branch.ContentIndex[(Int32)type]++ : Int32.MaxValue : Int32.MaxValue;
                                 // false skips pushing. null pushes with Find permission only, so
                                 // existing content is looked up but nothing is added or modified.
                                 // true uses the configured permissions.
@@ -374,7 +374,7 @@ namespace IOComponents.Rhinoceros.Baker
                                     // object instead of adding a new one.
                                     var bookmark = stream != null && type == ContentType.Objects && sourceIndex < stream.Count ? ((RhinoObject)stream[sourceIndex]).Id : Guid.Empty;
 
-                                    var context = ((PushContentContext)(pushFlag == true ? Permissions : PushContentPermissions.Find)).Content(_ActiveObjectMap, Source, Mode == TrackingMode.Update ? ModelContentEnabler.TrackInfo.Parse(root.TrakingId) : ModelContentEnabler.TrackInfo.Empty, authority, document, PushContentContext.CreateObjectAttributes(Mode == TrackingMode.Update ? bookmark : Guid.Empty));
+                                    var context = ((PushContentContext)(pushFlag == true ? Permissions : PushContentPermissions.Find)).Content(_ActiveObjectMap, Source, Mode == TrackingMode.Update ? ModelContentEnabler.TrackInfo.Parse(branch.TrakingId) : ModelContentEnabler.TrackInfo.Empty, authority, document, PushContentContext.CreateObjectAttributes(Mode == TrackingMode.Update ? bookmark : Guid.Empty));
                                     if (item.PushContent(context, out var runtimeId))
                                     {
                                         var id = new ModelContentId(context.Target, Guid.Parse(runtimeId));
@@ -398,7 +398,7 @@ namespace IOComponents.Rhinoceros.Baker
                     // A trailing null push means "leave as is". Stored leftovers this run did not
                     // reuse are dropped from the streams, so they are not treated as stale.
                     if (push.LastOrDefault() == null)
-                        root.TrimStreams();
+                        branch.TrimStreams();
                 }
                 var j = 0;
                 TrySetDataList(DA, outputs[j++].Param.Name, () => contentList ?? input);
