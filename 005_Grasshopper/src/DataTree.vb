@@ -391,8 +391,8 @@ Namespace Grasshopper
         Dim shortestLength As Integer = Int32.MaxValue
         ' Elements are compared only up to the shortest path length; anything beyond that length
         ' is always kept.
-        For count As Integer = 0 To m_data.Count - 1
-          shortestLength = System.Math.Min(shortestLength, m_data.Keys(count).Length)
+        For branchIndex As Integer = 0 To m_data.Count - 1
+          shortestLength = System.Math.Min(shortestLength, m_data.Keys(branchIndex).Length)
         Next
 
         ' Determine whether or not each element is singular.
@@ -401,8 +401,8 @@ Namespace Grasshopper
         ' An element is flagged when any path differs from the first path at that position.
         For index As Integer = 0 To shortestLength - 1
           Dim element As Integer = m_data.Keys(0)(index)
-          For count As Integer = 1 To m_data.Count - 1
-            Dim other As Integer = m_data.Keys(count)(index)
+          For branchIndex As Integer = 1 To m_data.Count - 1
+            Dim other As Integer = m_data.Keys(branchIndex)(index)
             If other <> element Then
               flags(index) = True
               Exit For
@@ -412,17 +412,17 @@ Namespace Grasshopper
 
         ' Now re-create the paths.
         Dim data As New SortedList(Of Grasshopper.Kernel.Data.GH_Path, List(Of T))()
-        For count As Integer = 0 To m_data.Count - 1
+        For branchIndex As Integer = 0 To m_data.Count - 1
           Dim path As New Grasshopper.Kernel.Data.GH_Path()
-          For index As Integer = 0 To m_data.Keys(count).Length - 1
+          For index As Integer = 0 To m_data.Keys(branchIndex).Length - 1
             ' For {0;1;0}, {0;2;0} and {0;3;0;4}, only position 1 differs within the shortest
             ' length of 3, so the results are {1}, {2} and {3;4}. A path that matches all others
             ' throughout the shortest length keeps no elements.
-            If index >= flags.Length OrElse flags(index) Then path = path.AppendElement(m_data.Keys(count)(index))
+            If index >= flags.Length OrElse flags(index) Then path = path.AppendElement(m_data.Keys(branchIndex)(index))
           Next
           ' Paths that were distinct stay distinct. They either differ at a flagged position, or
           ' they differ in length and so keep tails of different lengths.
-          data.Add(path, m_data.Values(count))
+          data.Add(path, m_data.Values(branchIndex))
 
         Next
 
