@@ -859,9 +859,9 @@ Namespace Grasshopper.Rhinoceros
         ' False and the caller builds a fresh copy.
         If Not SynchronizationScope.Active Then
           'Don't send out references unless we're in a synchronization scope
-          Dim reference As New HashSet(Of ModelContentId)
-          content.GetReferences(reference)
-          If reference.Any(Function(x) x.ContainerId <> 0 AndAlso Not (dictionary.ContainsKey(x.ContentId))) Then Return False
+          Dim references As New HashSet(Of ModelContentId)
+          content.GetReferences(references)
+          If references.Any(Function(x) x.ContainerId <> 0 AndAlso Not (dictionary.ContainsKey(x.ContentId))) Then Return False
         End If
         Return True
       Else
