@@ -187,59 +187,59 @@ Namespace Grasshopper.Rhinoceros.Annotations
     ''' leave that field at the default of a freshly constructed DimensionStyle. A null settings
     ''' object converts to null.
     ''' </summary>
-    Public Shared Narrowing Operator CType(ByVal setings As AnnotationDimensionSettings) As DimensionStyle
-      If setings Is Nothing Then Return Nothing
+    Public Shared Narrowing Operator CType(ByVal settings As AnnotationDimensionSettings) As DimensionStyle
+      If settings Is Nothing Then Return Nothing
       Dim dimStyle As New DimensionStyle()
-      If setings.TextOrientation.HasValue Then
-        dimStyle.DimTextOrientation = setings.TextOrientation.Value
+      If settings.TextOrientation.HasValue Then
+        dimStyle.DimTextOrientation = settings.TextOrientation.Value
       End If
-      If setings.TextAngleType.HasValue Then
-        dimStyle.DimTextAngleType = setings.TextAngleType.Value
+      If settings.TextAngleType.HasValue Then
+        dimStyle.DimTextAngleType = settings.TextAngleType.Value
       End If
-      If setings.TextLocation.HasValue Then
-        dimStyle.DimTextLocation = setings.TextLocation.Value
+      If settings.TextLocation.HasValue Then
+        dimStyle.DimTextLocation = settings.TextLocation.Value
       End If
-      If setings.RadialTextOrientation.HasValue Then
-        dimStyle.DimRadialTextOrientation = setings.RadialTextOrientation.Value
+      If settings.RadialTextOrientation.HasValue Then
+        dimStyle.DimRadialTextOrientation = settings.RadialTextOrientation.Value
       End If
-      If setings.RadialTextAngleType.HasValue Then
-        dimStyle.DimRadialTextAngleType = setings.RadialTextAngleType.Value
+      If settings.RadialTextAngleType.HasValue Then
+        dimStyle.DimRadialTextAngleType = settings.RadialTextAngleType.Value
       End If
-      If setings.RadialTextLocation.HasValue Then
-        dimStyle.DimRadialTextLocation = setings.RadialTextLocation.Value
+      If settings.RadialTextLocation.HasValue Then
+        dimStyle.DimRadialTextLocation = settings.RadialTextLocation.Value
       End If
-      If setings.DimensionLineExtension.HasValue Then
-        dimStyle.DimensionLineExtension = setings.DimensionLineExtension.Value
+      If settings.DimensionLineExtension.HasValue Then
+        dimStyle.DimensionLineExtension = settings.DimensionLineExtension.Value
       End If
-      If setings.ExtensionLineExtension.HasValue Then
-        dimStyle.ExtensionLineExtension = setings.ExtensionLineExtension.Value
+      If settings.ExtensionLineExtension.HasValue Then
+        dimStyle.ExtensionLineExtension = settings.ExtensionLineExtension.Value
       End If
-      If setings.ExtensionLineOffset.HasValue Then
-        dimStyle.ExtensionLineOffset = setings.ExtensionLineOffset.Value
+      If settings.ExtensionLineOffset.HasValue Then
+        dimStyle.ExtensionLineOffset = settings.ExtensionLineOffset.Value
       End If
-      If setings.FixedExtension.HasValue Then
-        dimStyle.FixedExtensionOn = setings.FixedExtension.Value
+      If settings.FixedExtension.HasValue Then
+        dimStyle.FixedExtensionOn = settings.FixedExtension.Value
       End If
-      If setings.FixedExtensionLength.HasValue Then
-        dimStyle.FixedExtensionLength = setings.FixedExtensionLength.Value
+      If settings.FixedExtensionLength.HasValue Then
+        dimStyle.FixedExtensionLength = settings.FixedExtensionLength.Value
       End If
-      If setings.SuppressExtension1.HasValue Then
-        dimStyle.SuppressExtension1 = setings.SuppressExtension1.Value
+      If settings.SuppressExtension1.HasValue Then
+        dimStyle.SuppressExtension1 = settings.SuppressExtension1.Value
       End If
-      If setings.SuppressExtension2.HasValue Then
-        dimStyle.SuppressExtension2 = setings.SuppressExtension2.Value
+      If settings.SuppressExtension2.HasValue Then
+        dimStyle.SuppressExtension2 = settings.SuppressExtension2.Value
       End If
-      If setings.BaselineSpacing.HasValue Then
-        dimStyle.BaselineSpacing = setings.BaselineSpacing.Value
+      If settings.BaselineSpacing.HasValue Then
+        dimStyle.BaselineSpacing = settings.BaselineSpacing.Value
       End If
-      If setings.CentermarkSize.HasValue Then
-        dimStyle.CentermarkSize = setings.CentermarkSize.Value
+      If settings.CentermarkSize.HasValue Then
+        dimStyle.CentermarkSize = settings.CentermarkSize.Value
       End If
-      If setings.CentermarkStyle.HasValue Then
-        dimStyle.CenterMarkType = setings.CentermarkStyle.Value
+      If settings.CentermarkStyle.HasValue Then
+        dimStyle.CenterMarkType = settings.CentermarkStyle.Value
       End If
-      If setings.DecimalSeparator.HasValue Then
-        dimStyle.DecimalSeparator = setings.DecimalSeparator.Value
+      If settings.DecimalSeparator.HasValue Then
+        dimStyle.DecimalSeparator = settings.DecimalSeparator.Value
       End If
       Return dimStyle
     End Operator
