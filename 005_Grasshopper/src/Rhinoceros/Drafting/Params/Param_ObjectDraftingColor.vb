@@ -131,14 +131,14 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
       If SourceCount = 0 Then
         Dim padding = New Windows.Forms.Padding(0, 0, 0, 0)
 
-        Dim lableCaption = New Windows.Forms.Label
-        lableCaption.Font = menu.Font
-        lableCaption.ForeColor = menu.ForeColor
-        lableCaption.Margin = padding
-        lableCaption.Padding = padding
-        lableCaption.Text = "Drafting Colour"
-        lableCaption.Dock = Windows.Forms.DockStyle.Fill
-        lableCaption.TextAlign = Drawing.ContentAlignment.MiddleLeft
+        Dim labelCaption = New Windows.Forms.Label
+        labelCaption.Font = menu.Font
+        labelCaption.ForeColor = menu.ForeColor
+        labelCaption.Margin = padding
+        labelCaption.Padding = padding
+        labelCaption.Text = "Drafting Colour"
+        labelCaption.Dock = Windows.Forms.DockStyle.Fill
+        labelCaption.TextAlign = Drawing.ContentAlignment.MiddleLeft
 
         Dim comboBox = New Windows.Forms.ComboBox
         comboBox.DropDownStyle = Windows.Forms.ComboBoxStyle.DropDownList
@@ -184,7 +184,7 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
           .AutoSizeMode = Windows.Forms.AutoSizeMode.GrowAndShrink
           .AutoSize = True
           .Dock = Windows.Forms.DockStyle.Fill
-          .Controls.Add(lableCaption, 0, 0)
+          .Controls.Add(labelCaption, 0, 0)
           .Controls.Add(comboBox, 1, 0)
         End With
 
