@@ -387,14 +387,14 @@ Public NotInheritable Class GH_PluginUtil
       Next
 
       ' Remove duplicate values.
-      For Each pair As System.Collections.Generic.List(Of String) In dict.Values
+      For Each values As System.Collections.Generic.List(Of String) In dict.Values
         ' Both loops run backwards so that RemoveAt never shifts an index not yet visited. The
         ' first occurrence is kept, compared case-insensitively. For example, [A, b, a] becomes
         ' [A, b].
-        For i As Integer = pair.Count - 2 To 0 Step -1
-          For j As Integer = pair.Count - 1 To i + 1 Step -1
-            If (pair(i).Equals(pair(j), System.StringComparison.OrdinalIgnoreCase)) Then
-              pair.RemoveAt(j)
+        For i As Integer = values.Count - 2 To 0 Step -1
+          For j As Integer = values.Count - 1 To i + 1 Step -1
+            If (values(i).Equals(values(j), System.StringComparison.OrdinalIgnoreCase)) Then
+              values.RemoveAt(j)
             End If
           Next
         Next
