@@ -425,25 +425,25 @@ Namespace Grasshopper.Rhinoceros.Params
       ' Keys are compared with ModelUserText.KeyComparer, and keys starting with "." are left out.
       Dim keys As New HashSet(Of String)(ModelUserText.KeyComparer)
 
-      For Each i As T In items
-        If i.IsDeleted OrElse i.IsReference Then
+      For Each component As T In items
+        If component.IsDeleted OrElse component.IsReference Then
           Continue For
         End If
 
         Dim userStrings As System.Collections.Specialized.NameValueCollection = Nothing
-        Dim obj As RhinoObject = TryCast(i, RhinoObject)
+        Dim obj As RhinoObject = TryCast(component, RhinoObject)
         If obj IsNot Nothing Then
           userStrings = obj.Attributes.GetUserStrings
-        ElseIf TypeOf i Is InstanceDefinition Then
-          userStrings = CType(TryCast(i, InstanceDefinition), Rhino.Geometry.InstanceDefinitionGeometry).GetUserStrings
-        ElseIf TypeOf i Is Layer Then
-          userStrings = TryCast(i, Layer).GetUserStrings
-        ElseIf TypeOf i Is Linetype Then
-          userStrings = TryCast(i, Linetype).GetUserStrings
-        ElseIf TypeOf i Is HatchPattern Then
-          userStrings = TryCast(i, HatchPattern).GetUserStrings
-        ElseIf TypeOf i Is DimensionStyle Then
-          userStrings = TryCast(i, DimensionStyle).GetUserStrings
+        ElseIf TypeOf component Is InstanceDefinition Then
+          userStrings = CType(TryCast(component, InstanceDefinition), Rhino.Geometry.InstanceDefinitionGeometry).GetUserStrings
+        ElseIf TypeOf component Is Layer Then
+          userStrings = TryCast(component, Layer).GetUserStrings
+        ElseIf TypeOf component Is Linetype Then
+          userStrings = TryCast(component, Linetype).GetUserStrings
+        ElseIf TypeOf component Is HatchPattern Then
+          userStrings = TryCast(component, HatchPattern).GetUserStrings
+        ElseIf TypeOf component Is DimensionStyle Then
+          userStrings = TryCast(component, DimensionStyle).GetUserStrings
         End If
         If userStrings Is Nothing Then
           Continue For
