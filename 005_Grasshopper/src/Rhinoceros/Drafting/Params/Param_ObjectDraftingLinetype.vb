@@ -171,9 +171,9 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
         gs.SetCommandPrompt($"{TypeName} Name")
         gs.AcceptNothing(True)
 
-        Dim continuous_index_1 As Integer = gs.AddOption("Continuous")
-        Dim continuous_index_2 As Integer = gs.AddOption("ByLayer")
-        Dim continuous_index_3 As Integer = gs.AddOption("ByParent")
+        Dim continuous_index As Integer = gs.AddOption("Continuous")
+        Dim by_layer_index As Integer = gs.AddOption("ByLayer")
+        Dim by_parent_index As Integer = gs.AddOption("ByParent")
         Dim rc As GetResult = gs.[Get]()
 
         Select Case rc
@@ -181,13 +181,13 @@ Namespace Grasshopper.Rhinoceros.Drafting.Params
           Case GetResult.Option
             ' AddOption returns the indices compared here. An unmatched index re-prompts.
             Dim i As Integer = gs.OptionIndex()
-            If i = continuous_index_1 Then
+            If i = continuous_index Then
               value = ObjectDraftingLinetype.Continuous
               Return GH_GetterResult.success
-            ElseIf i = continuous_index_2 Then
+            ElseIf i = by_layer_index Then
               value = ObjectDraftingLinetype.ByLayer
               Return GH_GetterResult.success
-            ElseIf i = continuous_index_3 Then
+            ElseIf i = by_parent_index Then
               value = ObjectDraftingLinetype.ByParent
               Return GH_GetterResult.success
             End If
