@@ -119,18 +119,18 @@ Namespace Grasshopper.Rhinoceros.Render.Params
         If option_result = GetResult.Option Then
           Dim option_value = go.Option()
           If option_value.Index = number_index Then
-            Dim gs = New GetNumber()
-            gs.SetCommandPrompt("Number Value [0.0 to 1.0]")
-            gs.AcceptNothing(True)
-            gs.SetDefaultNumber(texture_slot_number)
-            gs.Get()
-            Select Case gs.Result()
+            Dim gn = New GetNumber()
+            gn.SetCommandPrompt("Number Value [0.0 to 1.0]")
+            gn.AcceptNothing(True)
+            gn.SetDefaultNumber(texture_slot_number)
+            gn.Get()
+            Select Case gn.Result()
               Case GetResult.Cancel
               Case GetResult.Nothing
               Case GetResult.Number
                 ' Out-of-range input is clamped rather than rejected, so 1.5 becomes 1.0 and -2
                 ' becomes 0.0.
-                texture_slot_number = RhinoMath.Clamp(gs.Number(), 0.0, 1.0)
+                texture_slot_number = RhinoMath.Clamp(gn.Number(), 0.0, 1.0)
                 texture_slot_attributes.Number = texture_slot_number
             End Select
 
@@ -222,17 +222,17 @@ Namespace Grasshopper.Rhinoceros.Render.Params
             End Select
 
           ElseIf option_value.Index = amount_index Then
-            Dim gs As New GetNumber()
-            gs.SetCommandPrompt("Texture Amount [0.0 to 100.0]")
-            gs.AcceptNothing(True)
-            gs.SetDefaultNumber(texture_slot_amount)
-            gs.Get()
-            Select Case gs.Result
+            Dim gn As New GetNumber()
+            gn.SetCommandPrompt("Texture Amount [0.0 to 100.0]")
+            gn.AcceptNothing(True)
+            gn.SetDefaultNumber(texture_slot_amount)
+            gn.Get()
+            Select Case gn.Result
               Case GetResult.Cancel
               Case GetResult.Nothing
               Case GetResult.Number
                 ' Amount uses a 0 to 100 range, unlike Number; for example, 150 becomes 100.
-                texture_slot_amount = RhinoMath.Clamp(gs.Number(), 0.0, 100.0)
+                texture_slot_amount = RhinoMath.Clamp(gn.Number(), 0.0, 100.0)
                 texture_slot_attributes.Amount = texture_slot_amount
             End Select
 
