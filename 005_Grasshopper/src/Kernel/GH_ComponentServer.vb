@@ -2778,10 +2778,10 @@ Public NotInheritable Class GH_ComponentServer
     Next
 
     If objects.Count > 0 Then
-      Dim uh As New PaletteContainer(("??????"))
+      Dim unlettered As New PaletteContainer(("??????"))
       objects.Reverse()
-      uh.Items.AddRange(objects)
-      containers.Add(uh)
+      unlettered.Items.AddRange(objects)
+      containers.Add(unlettered)
     End If
 
     For Each pc As PaletteContainer In containers
