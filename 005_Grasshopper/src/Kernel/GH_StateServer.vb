@@ -592,15 +592,15 @@ Namespace Grasshopper.Kernel
       Dim path_inner As GraphicsPath = GH_CapsuleRenderEngine.CreateRoundedRectangle(shell_outer, 1)
 
       Dim fill_blank As LinearGradientBrush = New LinearGradientBrush(shell_outer, Color.FromArgb(lower, 240, 240, 240), Color.FromArgb(lower, 185, 185, 185), LinearGradientMode.Vertical)
-      Dim pen_shine As LinearGradientBrush = New LinearGradientBrush(shell_outer, Color.FromArgb(0, Color.White), Color.FromArgb(Convert.ToInt32((lower * 0.8)), Color.White), LinearGradientMode.Vertical)
+      Dim shine_brush As LinearGradientBrush = New LinearGradientBrush(shell_outer, Color.FromArgb(0, Color.White), Color.FromArgb(Convert.ToInt32((lower * 0.8)), Color.White), LinearGradientMode.Vertical)
 
       ' The brushes span the inner rectangle, while path_outer reaches 1 px beyond it. TileFlipXY
       ' mirrors the gradient there instead of restarting it.
       fill_blank.WrapMode = WrapMode.TileFlipXY
-      pen_shine.WrapMode = WrapMode.TileFlipXY
+      shine_brush.WrapMode = WrapMode.TileFlipXY
 
       Dim outline As Pen = New Pen(Color.FromArgb(lower, 50, 50, 50))
-      Dim shine As Pen = New Pen(pen_shine)
+      Dim shine As Pen = New Pen(shine_brush)
 
       graphics.FillPath(fill_blank, path_outer)
       If drawCallBack IsNot Nothing Then
@@ -612,7 +612,7 @@ Namespace Grasshopper.Kernel
       outline.Dispose()
       shine.Dispose()
       fill_blank.Dispose()
-      pen_shine.Dispose()
+      shine_brush.Dispose()
       path_outer.Dispose()
       path_inner.Dispose()
     End Sub
