@@ -400,8 +400,8 @@ Namespace Grasshopper.Kernel.Graphs
       If (samples IsNot Nothing) Then
         ' Sample lines are drawn only for 1 to 20 samples.
         If (samples.Count <= 20) AndAlso (samples.Count > 0) Then
-          Dim sample_brush_c As Color = GH_GraphicsUtil.FadeColour(20.0R, 1.0R, samples.Count, Color.DarkRed)
-          Dim sample_pen As Pen = New Pen(sample_brush_c, 1.0F)
+          Dim sample_colour As Color = GH_GraphicsUtil.FadeColour(20.0R, 1.0R, samples.Count, Color.DarkRed)
+          Dim sample_pen As Pen = New Pen(sample_colour, 1.0F)
           For Each S As Double In samples
 
             ' Samples outside [x0, x1] are skipped. With x0 = 0, x1 = 10 and S = 2.5, frac is 0.25
