@@ -358,7 +358,7 @@ Namespace Grasshopper.Kernel
             ' mesh point that coincides with this vertex. If nothing lies that close, the second
             ' call passes 0, which lifts the distance limit and takes whatever point is nearest.
             ' The point itself is still the limit-surface point, not the control-net point.
-            Dim mPt As MeshPoint = m.ClosestMeshPoint(v.ControlNetPoint, 0.00000001490116119385)
+            Dim mPt As MeshPoint = m.ClosestMeshPoint(v.ControlNetPoint, Rhino.RhinoMath.SqrtEpsilon)
             If mPt Is Nothing Then
               mPt = m.ClosestMeshPoint(v.ControlNetPoint, 0)
             End If

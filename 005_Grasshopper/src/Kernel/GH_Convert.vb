@@ -474,7 +474,7 @@ Namespace Grasshopper.Kernel
       If (ToDouble_Primary(data, dnum)) Then
         ' Doubles use a tolerance rather than an exact zero test. For example, 0.000000001 gives
         ' False and 0.001 gives True.
-        destination = (Math.Abs(dnum) > 0.00000001490116119385) : Return True
+        destination = (Math.Abs(dnum) > Rhino.RhinoMath.SqrtEpsilon) : Return True
       End If
 
       Dim str As String = Nothing
