@@ -559,7 +559,7 @@ Namespace Grasshopper.Kernel
       Dim bol As Boolean
       If (ToBoolean_Primary(data, bol)) Then
         ' True maps to 1 and False maps to 0.
-        destination = CInt(CType(IIf(bol, 1, 0), Int32))
+        destination = CType(IIf(bol, 1, 0), Int32)
         Return True
       End If
 
