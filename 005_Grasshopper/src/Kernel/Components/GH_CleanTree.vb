@@ -277,10 +277,10 @@ Namespace Grasshopper.Kernel.Components
       ' variable-parameter methods, so input i+3 exists for each output i.
       For i As Integer = 0 To Params.Output.Count - 1
         Dim inp As IGH_Param = Params.Input(i + 3)
-        Dim bg As IGH_Param = Params.Output(i)
+        Dim outp As IGH_Param = Params.Output(i)
 
         Dim source As GH_Structure(Of IGH_Goo) = CType(inp.VolatileData, GH_Structure(Of IGH_Goo))
-        Dim target As GH_Structure(Of IGH_Goo) = CType(bg.VolatileData, GH_Structure(Of IGH_Goo))
+        Dim target As GH_Structure(Of IGH_Goo) = CType(outp.VolatileData, GH_Structure(Of IGH_Goo))
 
         target.Clear()
         target.MergeStructure(source)
@@ -321,11 +321,11 @@ Namespace Grasshopper.Kernel.Components
 
             If dealWithIt Then
               bnch.RemoveAt(i)
-              For Each bg As IList In otherbranches
+              For Each otherBranch As IList In otherbranches
                 ' A synchronous branch shorter than T's branch has nothing at i. For example, if T
                 ' has 5 items and S1 has 3, removing T's item 4 leaves S1 intact.
-                If i >= bg.Count Then Continue For
-                bg.RemoveAt(i)
+                If i >= otherBranch.Count Then Continue For
+                otherBranch.RemoveAt(i)
               Next
             End If
           Next
