@@ -613,19 +613,19 @@ Namespace Grasshopper.Kernel.Components
     ''' </summary>
     Private Sub CreateInputPlaceholder(reader As GH_IReader)
       Dim guid = reader.GetGuid("InstanceGuid")
-      Dim component = New GH_PlaceholderParameter(Guid.Empty, String.Empty, New GH_Document.PluginInfo())
-      component.NewInstanceGuid(guid)
+      Dim param = New GH_PlaceholderParameter(Guid.Empty, String.Empty, New GH_Document.PluginInfo())
+      param.NewInstanceGuid(guid)
 
       Dim sources = reader.GetInt32("SourceCount")
 
       For j As Integer = 0 To sources - 1
         Dim sourceGuid = reader.GetGuid("Source", j)
-        component.AddSource(New GH_ProxyParameter(sourceGuid))
+        param.AddSource(New GH_ProxyParameter(sourceGuid))
       Next
 
-      component.Attributes = New GH_PlaceholderInputAttributes(component)
+      param.Attributes = New GH_PlaceholderInputAttributes(param)
 
-      Params.RegisterInputParam(component)
+      Params.RegisterInputParam(param)
     End Sub
 
     ''' <summary>
@@ -634,11 +634,11 @@ Namespace Grasshopper.Kernel.Components
     ''' </summary>
     Private Sub CreateOutputPlaceholder(reader As GH_IReader)
       Dim guid = reader.GetGuid("InstanceGuid")
-      Dim component = New GH_PlaceholderParameter(Guid.Empty, String.Empty, New GH_Document.PluginInfo())
-      component.NewInstanceGuid(guid)
-      component.Attributes = New GH_PlaceholderOutputAttributes(component)
+      Dim param = New GH_PlaceholderParameter(Guid.Empty, String.Empty, New GH_Document.PluginInfo())
+      param.NewInstanceGuid(guid)
+      param.Attributes = New GH_PlaceholderOutputAttributes(param)
 
-      Params.RegisterOutputParam(component)
+      Params.RegisterOutputParam(param)
     End Sub
 
     Public Overrides Function Write(writer As GH_IWriter) As Boolean
