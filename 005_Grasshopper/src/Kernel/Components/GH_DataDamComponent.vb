@@ -54,15 +54,15 @@ Namespace Grasshopper.Kernel.Components
       ' example, 3 inputs give 60.
       height = Math.Max(height, Math.Max(Owner.Params.Input.Count, Owner.Params.Output.Count) * 20)
 
-      Dim areas As New Rectangle(pivotpt, New Size(width, height))
-      Dim center_x As Single = 0.5F * (areas.Left + areas.Right)
-      Dim center_y As Single = 0.5F * (areas.Top + areas.Bottom)
+      Dim controlBox As New Rectangle(pivotpt, New Size(width, height))
+      Dim center_x As Single = 0.5F * (controlBox.Left + controlBox.Right)
+      Dim center_y As Single = 0.5F * (controlBox.Top + controlBox.Bottom)
       ' The 26 by 26 button is centred in the box.
       m_buttonBounds = GH_Convert.ToRectangle(New RectangleF(center_x - 26.0F \ 2, center_y - 26.0F \ 2, 26, 26))
 
       Dim componentBounds As New RectangleF(Owner.Attributes.Pivot.X - 0.5F * width, Owner.Attributes.Pivot.Y - 0.5F * height, width, height)
 
-      Return areas
+      Return controlBox
     End Function
 
     Public Overrides Function RespondToMouseMove(ByVal sender As GH_Canvas, ByVal e As GH_CanvasMouseEvent) As GH_ObjectResponse
