@@ -444,7 +444,7 @@ Namespace Grasshopper.Kernel.Components
     End Function
     Public Overrides Function Read(ByVal reader As GH_IReader) As Boolean
       ' A missing delay defaults to 1 s. A missing or unknown mode value becomes Delay.
-      Dim delayTicks As Int64 = 10000000
+      Dim delayTicks As Int64 = TimeSpan.TicksPerSecond
       reader.TryGetInt64("BufferDelay", delayTicks)
       Me.Delay = New TimeSpan(delayTicks)
 
