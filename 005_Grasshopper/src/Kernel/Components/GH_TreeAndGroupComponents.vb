@@ -421,19 +421,19 @@ Namespace Grasshopper.Kernel.Components
       Next
 
       'Find the single changing index
-      Dim info As Integer = -1
+      Dim locus As Integer = -1
       ' With a single branch, the last index varies. For example, {2;5} holding [a,b] becomes
       ' {2;0} [a] and {2;1} [b].
       If tree.PathCount = 1 Then
-        info = pathlength - 1
+        locus = pathlength - 1
       Else
-        ' Each path is compared with the first. The first differing index fixes info, and a
+        ' Each path is compared with the first. The first differing index fixes locus, and a
         ' difference at any other index aborts with an error.
         For b As Integer = 1 To tree.PathCount - 1
           For i As Integer = 0 To pathlength - 1
             If tree.Path(0)(i) <> tree.Path(b)(i) Then
-              If info < 0 OrElse info = i Then
-                info = i
+              If locus < 0 OrElse locus = i Then
+                locus = i
               Else
                 AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "All paths may only differ at a single locus")
                 Exit Sub
@@ -451,7 +451,7 @@ Namespace Grasshopper.Kernel.Components
         ' Each output path copies the first input path, with only the varying index replaced by
         ' row jx.
         Dim px As New GH_Path(tree.Path(0))
-        px(info) = jx
+        px(locus) = jx
         Dim rowHasItem As Boolean = False
         For i As Integer = 0 To tree.PathCount - 1
           ' Shorter branches are padded with Nothing so every item stays at its source branch's
