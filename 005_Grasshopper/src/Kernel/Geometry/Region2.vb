@@ -36,10 +36,10 @@ Namespace Grasshopper.Kernel.Geometry
       Dim c As Integer = 0
       For i As Integer = 0 To m_nodes.Count - 1
         ' The Mod wraps the last node back to the first, closing the polygon.
-        Dim polyline As New Line2(m_nodes(i), m_nodes((i + 1) Mod m_nodes.Count))
+        Dim edge As New Line2(m_nodes(i), m_nodes((i + 1) Mod m_nodes.Count))
 
         Dim a, b As Double
-        If Line2.Intersect(test, polyline, a, b) = LineX.Point Then
+        If Line2.Intersect(test, edge, a, b) = LineX.Point Then
           ' b is limited to [0,1) so a vertex shared by two edges is counted only once. An odd
           ' count means the point is inside.
           If a >= 0 AndAlso b >= 0 AndAlso b < 1.0 Then
