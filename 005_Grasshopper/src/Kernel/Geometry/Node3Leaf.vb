@@ -462,16 +462,16 @@ Namespace Grasshopper.Kernel.Geometry
     ''' </summary>
     Public ReadOnly Property SubLeafCount() As Integer
       Get
-        Dim ivl As Integer = 0
-        If m_A IsNot Nothing Then ivl += 1
-        If m_B IsNot Nothing Then ivl += 1
-        If m_C IsNot Nothing Then ivl += 1
-        If m_D IsNot Nothing Then ivl += 1
-        If m_E IsNot Nothing Then ivl += 1
-        If m_F IsNot Nothing Then ivl += 1
-        If m_G IsNot Nothing Then ivl += 1
-        If m_H IsNot Nothing Then ivl += 1
-        Return ivl
+        Dim leafCount As Integer = 0
+        If m_A IsNot Nothing Then leafCount += 1
+        If m_B IsNot Nothing Then leafCount += 1
+        If m_C IsNot Nothing Then leafCount += 1
+        If m_D IsNot Nothing Then leafCount += 1
+        If m_E IsNot Nothing Then leafCount += 1
+        If m_F IsNot Nothing Then leafCount += 1
+        If m_G IsNot Nothing Then leafCount += 1
+        If m_H IsNot Nothing Then leafCount += 1
+        Return leafCount
       End Get
     End Property
 
