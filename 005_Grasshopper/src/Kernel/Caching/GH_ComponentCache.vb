@@ -83,11 +83,11 @@ Friend Class GH_ComponentCache
         streamwriter.Flush()
         stream.Position = 0
         Dim hashAlgorithm = MD5.Create()
-        Dim sha = Convert.ToBase64String(hashAlgorithm.ComputeHash(stream))
+        Dim hash = Convert.ToBase64String(hashAlgorithm.ComputeHash(stream))
         hashAlgorithm.Dispose()
         streamwriter.Dispose()
 
-        Return sha
+        Return hash
       End Using
     End Function
 
