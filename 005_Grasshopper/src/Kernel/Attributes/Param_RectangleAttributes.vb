@@ -55,14 +55,14 @@ Namespace Grasshopper.Kernel.Attributes
     End Sub
 
     Private Class MouseHandler : Inherits MouseCallback
-      Dim param As Param_RectangleAttributes
+      Dim attributes As Param_RectangleAttributes
       ''' <summary>
       ''' -1 means no gumball is being dragged.
       ''' </summary>
       Dim index As Integer = -1
       Dim undo As Boolean = False
       Public Sub New(owner As Param_RectangleAttributes)
-        param = owner : index = -1
+        attributes = owner : index = -1
       End Sub
 
       ''' <summary>
@@ -71,9 +71,9 @@ Namespace Grasshopper.Kernel.Attributes
       ''' </summary>
       Private Function GhRectangle() As GH_Rectangle
         If (index < 0) Then Return Nothing
-        If (param Is Nothing) Then Return Nothing
-        If (index >= param.m_rectangles.Count) Then Return Nothing
-        Return param.m_rectangles(index)
+        If (attributes Is Nothing) Then Return Nothing
+        If (index >= attributes.m_rectangles.Count) Then Return Nothing
+        Return attributes.m_rectangles(index)
       End Function
 
       ''' <summary>
@@ -82,13 +82,13 @@ Namespace Grasshopper.Kernel.Attributes
       ''' </summary>
       Protected Overloads Overrides Sub OnMouseDown(e As MouseCallbackEventArgs)
         index = -1
-        If (param.m_conduits.Count = 0) Then Return
+        If (attributes.m_conduits.Count = 0) Then Return
         If (e.MouseButton <> System.Windows.Forms.MouseButtons.Left) Then Return
 
         Dim context As PickContext = CreatePickContext(e.View.MainViewport, e.ViewportPoint)
-        For Each conduit As GumballDisplayConduit In param.m_conduits
+        For Each conduit As GumballDisplayConduit In attributes.m_conduits
           If (conduit.PickGumball(context, Nothing)) Then
-            index = param.m_conduits.IndexOf(conduit)
+            index = attributes.m_conduits.IndexOf(conduit)
             undo = True
             e.Cancel = True
             Return
@@ -98,18 +98,18 @@ Namespace Grasshopper.Kernel.Attributes
       End Sub
       Protected Overloads Overrides Sub OnMouseMove(e As MouseCallbackEventArgs)
         If (index < 0) Then Return
-        If (param.m_conduits.Count = 0) Then Return
+        If (attributes.m_conduits.Count = 0) Then Return
         If (System.Windows.Forms.Control.MouseButtons <> System.Windows.Forms.MouseButtons.Left) Then Return
-        If (index >= param.m_conduits.Count) Then Return
+        If (index >= attributes.m_conduits.Count) Then Return
 
         ' Undo is recorded once per drag, on the first move rather than on mouse down, so a click
         ' without movement adds no undo record.
         If (undo = True) Then
-          DirectCast(param.Owner, IGH_DocumentObject).RecordUndoEvent("Gumball drag")
+          DirectCast(attributes.Owner, IGH_DocumentObject).RecordUndoEvent("Gumball drag")
           undo = False
         End If
 
-        Dim conduit As GumballDisplayConduit = param.m_conduits.Item(index)
+        Dim conduit As GumballDisplayConduit = attributes.m_conduits.Item(index)
         If (conduit.PickResult.Mode = GumballMode.None) Then Return
         conduit.CheckShiftAndControlKeys()
 
@@ -132,7 +132,7 @@ Namespace Grasshopper.Kernel.Attributes
           ' Only the frame is replaced and the X and Y intervals are kept, so dragging moves or
           ' rotates the rectangle without resizing it.
           ghr.Value = New Rectangle3d(frame, ghr.Value.X, ghr.Value.Y)
-          param.Owner.ExpireSolution(True)
+          attributes.Owner.ExpireSolution(True)
         End If
 
         RhinoDoc.ActiveDoc.Views.Redraw()
@@ -145,9 +145,9 @@ Namespace Grasshopper.Kernel.Attributes
       Protected Overloads Overrides Sub OnMouseUp(e As MouseCallbackEventArgs)
         If (index < 0) Then Return
         If (e.MouseButton <> System.Windows.Forms.MouseButtons.Left) Then Return
-        If (param IsNot Nothing) Then
-          param.HideAllGumballs()
-          If (param.Selected) Then param.ShowAllGumballs()
+        If (attributes IsNot Nothing) Then
+          attributes.HideAllGumballs()
+          If (attributes.Selected) Then attributes.ShowAllGumballs()
           RhinoDoc.ActiveDoc.Views.Redraw()
         End If
         index = -1
