@@ -1658,13 +1658,13 @@ Public NotInheritable Class GH_ComponentServer
   ''' it is modified to GH_LoadingMechanism.Direct.
   ''' </summary>
   ''' <param name="file"></param>
-  ''' <param name="mechanishm"></param>
+  ''' <param name="mechanism"></param>
   ''' <returns></returns>
-  Private Function LoadPluginAssembly(ByVal file As String, ByRef mechanishm As GH_LoadingMechanism) As Assembly
+  Private Function LoadPluginAssembly(ByVal file As String, ByRef mechanism As GH_LoadingMechanism) As Assembly
     ' Unknown loads nothing.
-    If (mechanishm = GH_LoadingMechanism.Unknown) Then Return Nothing
+    If (mechanism = GH_LoadingMechanism.Unknown) Then Return Nothing
 
-    If (mechanishm = GH_LoadingMechanism.COFF) Then
+    If (mechanism = GH_LoadingMechanism.COFF) Then
       Try
         Using fs As FileStream = IO.File.OpenRead(file)
           Return HostUtils.LoadAssemblyFromStream(fs)
@@ -1675,7 +1675,7 @@ Public NotInheritable Class GH_ComponentServer
 
     ' Reached when COFF was not requested or threw. The caller's value is overwritten, so the
     ' library records how it was actually loaded.
-    mechanishm = GH_LoadingMechanism.Direct
+    mechanism = GH_LoadingMechanism.Direct
 
     Return HostUtils.LoadAssemblyFrom(file)
   End Function
