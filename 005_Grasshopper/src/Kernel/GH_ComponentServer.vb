@@ -987,14 +987,14 @@ Public NotInheritable Class GH_ComponentServer
       Next
 
       ' Then parse the assemblies.
-      Dim loadSucces As Boolean = LoadExternalFiles(allFiles, loadOneByOne)
+      Dim loadSuccess As Boolean = LoadExternalFiles(allFiles, loadOneByOne)
 
       ' The plug-in watcher snapshots the installed plug-ins now, so only plug-ins installed after
       ' this point are loaded on idle.
       CreatePlugInWatcher()
       CreateUserDirectoryWatcher()
 
-      Return loadSucces
+      Return loadSuccess
 
     Catch ex As Exception
       Tracing.Assert(New Guid("{DB846826-BE56-4b94-B733-826CF1D896BF}"), "External file loading failed. Grasshopper may not run correctly after this.", ex)
