@@ -3048,7 +3048,7 @@ Public NotInheritable Class GH_ComponentServer
       End Get
     End Property
 
-    Private HasProgressMetter As Boolean
+    Private HasProgressMeter As Boolean
 
     Public Sub StartLoadProgressMeter(maxsteps As Integer, label As String)
       If (IsHeadless) Then
@@ -3056,8 +3056,8 @@ Public NotInheritable Class GH_ComponentServer
       ElseIf Rhino.UI.RhinoEtoApp.MainWindow IsNot Nothing AndAlso Rhino.UI.RhinoEtoApp.MainWindow.Visible Then
         ' The meter counts as shown only when ShowProgressMeter returns 1. The main window's
         ' enabled state is saved for Dispose to restore.
-        Me.HasProgressMetter = Rhino.UI.StatusBar.ShowProgressMeter(0, maxsteps, label.Replace("...", "…"), True, True) = 1
-        If (Me.HasProgressMetter) Then
+        Me.HasProgressMeter = Rhino.UI.StatusBar.ShowProgressMeter(0, maxsteps, label.Replace("...", "…"), True, True) = 1
+        If (Me.HasProgressMeter) Then
           MainWindowEnabled = Rhino.UI.RhinoEtoApp.MainWindow.Enabled
           RhinoApp.Wait()
         End If
@@ -3068,7 +3068,7 @@ Public NotInheritable Class GH_ComponentServer
     Public Sub StepLoadProgressMeter(ByVal label As String)
       If (IsHeadless) Then
         RhinoApp.WriteLine(String.Format(" * {0}", label))
-      ElseIf (Me.HasProgressMetter) Then
+      ElseIf (Me.HasProgressMeter) Then
         Rhino.UI.StatusBar.UpdateProgressMeter(label.Replace("...", "…"), 1, False)
         RhinoApp.Wait()
       End If
@@ -3078,7 +3078,7 @@ Public NotInheritable Class GH_ComponentServer
     ''' Only a meter this instance showed is reset and hidden.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-      If (IsHeadless = False AndAlso Me.HasProgressMetter) Then
+      If (IsHeadless = False AndAlso Me.HasProgressMeter) Then
         Rhino.UI.StatusBar.UpdateProgressMeter(String.Empty, 1, False)
         RhinoApp.Wait()
         Rhino.UI.StatusBar.HideProgressMeter()
