@@ -59,10 +59,10 @@ Namespace Grasshopper.Kernel
       End Select
 
       For i As Integer = 0 To level.Count - 1
-        Dim pt As GH_MarkovPattern = level(i)
+        Dim existing As GH_MarkovPattern = level(i)
         ' A matching pattern takes in the incoming outcomes instead of being added again, so each
         ' list holds one entry per key.
-        If (pt.CompareTo(pattern) = 0) Then
+        If (existing.CompareTo(pattern) = 0) Then
           For Each outcome As GH_MarkovOutcome In pattern.Outcomes
             level(i).AppendOutcome(outcome)
           Next
