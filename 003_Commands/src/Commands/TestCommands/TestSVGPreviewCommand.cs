@@ -46,7 +46,7 @@ namespace Commands.Commands.TestCommands
       /// so a reopened dialog reloads the previous icon in OnLoadComplete.
       /// </summary>
       static string _fileName;
-      static string _svgFile;
+      static string _svgText;
 
       public ContentPanel()
       {
@@ -101,7 +101,7 @@ namespace Commands.Commands.TestCommands
       protected override void OnLoadComplete(EventArgs e)
       {
         base.OnLoadComplete(e);
-        if (!string.IsNullOrEmpty(_svgFile))
+        if (!string.IsNullOrEmpty(_svgText))
           ReloadSVG();
       }
 
@@ -163,7 +163,7 @@ namespace Commands.Commands.TestCommands
         {
           // When reading fails the previous SVG text stays, so the reload below redraws the old
           // icon.
-          _svgFile = File.ReadAllText(file);
+          _svgText = File.ReadAllText(file);
         }
         catch
         {
@@ -176,9 +176,9 @@ namespace Commands.Commands.TestCommands
       {
         try
         {
-          var icon = string.IsNullOrWhiteSpace(_svgFile)
+          var icon = string.IsNullOrWhiteSpace(_svgText)
             ? null
-            : ImageResources.CreateEtoIcon(_svgFile, SvgSize, SvgSize);
+            : ImageResources.CreateEtoIcon(_svgText, SvgSize, SvgSize);
           // The old image is disposed only after the new one is assigned, so a view never holds a
           // disposed image.
           var oldLightIcon = LightPreview.Image;
@@ -186,9 +186,9 @@ namespace Commands.Commands.TestCommands
           DarkPreview.Image = LightPreview.Image = icon;
           oldLightIcon?.Dispose();
           var oldDarkIcon = ConvertedDarkPreview.Image;
-          ConvertedDarkPreview.Image = string.IsNullOrWhiteSpace(_svgFile)
+          ConvertedDarkPreview.Image = string.IsNullOrWhiteSpace(_svgText)
               ? null
-              : ImageResources.CreateEtoIcon(_svgFile, SvgSize, SvgSize, true);
+              : ImageResources.CreateEtoIcon(_svgText, SvgSize, SvgSize, true);
           oldDarkIcon?.Dispose();
         }
         catch
