@@ -148,7 +148,7 @@ namespace Commands.Commands.GeometricTolerance
 
             // Tracks the furthest part filled: -1 none, 0 primary, 1 secondary, 2 zone, 3 datum.
             // Later lines can only fill parts after the current one.
-            var isMainCtrlFrameParsed = -1;
+            var lastParsed = -1;
 
             // At most four lines are read, one per part. Any extra lines are ignored.
             for (int i = 0; i < lines.Length && i < 4; i++)
@@ -160,14 +160,14 @@ namespace Commands.Commands.GeometricTolerance
                 {
 
                 // first try and parse the main control frame
-                if (isMainCtrlFrameParsed < 0 && PrimaryControlFrame.TryParsePlainText(line))
+                if (lastParsed < 0 && PrimaryControlFrame.TryParsePlainText(line))
                 {
-                    isMainCtrlFrameParsed = 0;
+                    lastParsed = 0;
                 }
                 else
                 {
                     // try and parse the secondary control frame
-                    if (isMainCtrlFrameParsed < 1)
+                    if (lastParsed < 1)
                     {
                         // check if the last line is projected tolerance zone or datum
                         if (i == lines.Length - 1)
@@ -176,7 +176,7 @@ namespace Commands.Commands.GeometricTolerance
                             if (projectionToleranceZoneFrame.TryParsePlainText(line))
                             {
                                 ProjectedZone = projectionToleranceZoneFrame;
-                                isMainCtrlFrameParsed = 1;
+                                lastParsed = 1;
                                 continue;
                             }
 
@@ -184,26 +184,26 @@ namespace Commands.Commands.GeometricTolerance
                             if (DatumSymbol.TryParsePlainText(line))
                             {
                                 DatumSymbol = DatumSymbol;
-                                isMainCtrlFrameParsed = 1;
+                                lastParsed = 1;
                                 continue;
                             }
                         }                        
                         if (SecondaryControlFrame.TryParsePlainText(line))
                         {
-                            isMainCtrlFrameParsed = 1;
+                            lastParsed = 1;
                             continue;
                         }
                     }
 
                     // try and parse the projection tolerance zone
-                    if (isMainCtrlFrameParsed < 2 && ProjectedZone.TryParsePlainText(line))
+                    if (lastParsed < 2 && ProjectedZone.TryParsePlainText(line))
                     {
-                        isMainCtrlFrameParsed = 2;
+                        lastParsed = 2;
                     }
                     // try and parse the datum identification symbol
-                    else if (isMainCtrlFrameParsed < 3 && DatumSymbol.TryParsePlainText(line))
+                    else if (lastParsed < 3 && DatumSymbol.TryParsePlainText(line))
                     {
-                        isMainCtrlFrameParsed = 3;
+                        lastParsed = 3;
                     }
                 }
 
