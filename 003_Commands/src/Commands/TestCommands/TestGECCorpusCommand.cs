@@ -49,12 +49,12 @@ namespace Commands.Commands.TestCommands
       // Pressing Enter with no input keeps the temp-folder default, so only Cancel aborts the
       // command.
       fileSource.AcceptNothing(true);
-      var resultFile = fileSource.Get();
-      if (resultFile == GetResult.Cancel)
+      var outFileRc = fileSource.Get();
+      if (outFileRc == GetResult.Cancel)
       {
         return Result.Cancel;
       }
-      if (resultFile == GetResult.String && !string.IsNullOrWhiteSpace(fileSource.StringResult()))
+      if (outFileRc == GetResult.String && !string.IsNullOrWhiteSpace(fileSource.StringResult()))
       {
         outFile = fileSource.StringResult().Trim().Trim('"');
       }
