@@ -136,8 +136,8 @@ public class TestBillPurgeStatistics : Command
         // 5. Materials. A document carries legacy materials and render materials
         //    at the same time, and a single purge removes both, so the count
         //    has to include both groups.
-        int legacyMaterials = doc.Materials.Add();
-        pass &= Check("seeded a legacy material", legacyMaterials >= 0);
+        int legacyMaterialIndex = doc.Materials.Add();
+        pass &= Check("seeded a legacy material", legacyMaterialIndex >= 0);
 
         // A render material is added next to the legacy one, so the single Materials purge has to
         // count both.
