@@ -51,12 +51,12 @@ namespace Commands.Commands.Insert
         {
             if (useDialog == false)
             {
-                return ScrtipGetAttributeValues(instanceDefinition, out values);
+                return ScriptGetAttributeValues(instanceDefinition, out values);
             }
             return ShowCommandDialog(instanceDefinition, out values);
         }
 
-        public static Rhino.Commands.Result ScrtipGetAttributeValues(InstanceDefinition instanceDefinition, out List<string> values)
+        public static Rhino.Commands.Result ScriptGetAttributeValues(InstanceDefinition instanceDefinition, out List<string> values)
         {
             values = new List<string>();
             InstanceAttributeField[] fields = Rhino.Runtime.TextFields.GetInstanceAttributeFields(instanceDefinition);
