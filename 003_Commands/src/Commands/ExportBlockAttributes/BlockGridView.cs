@@ -103,15 +103,15 @@ namespace Commands.Commands.ExportBlockAttributes
                     return;
                 }
 
-                var click = Collection.ElementAtOrDefault(selectedRow);
-                if (click is null)
+                var clickedItem = Collection.ElementAtOrDefault(selectedRow);
+                if (clickedItem is null)
                 {
                     return;
                 }
 
                 // Every selected row takes the opposite of the clicked row's state, so a mixed
                 // selection becomes uniform.
-                bool state = !click.Selected;
+                bool state = !clickedItem.Selected;
 
                 foreach (var row in SelectedRows.ToList())
                 {
