@@ -23,7 +23,7 @@ namespace Commands.Commands.ImportExportSettings
         if(!a.TryGetUnsignedInt("documentRuntimeSerialNumber", out var _)){
           return;
         }
-        var dialog = new MigrationAssistantViewModel
+        var viewModel = new MigrationAssistantViewModel
         {
           CurrentSource = MigrationAssistantViewModel.Source.RhsFile,
         };
@@ -31,10 +31,10 @@ namespace Commands.Commands.ImportExportSettings
         // the list are applied after earlier ones.
         foreach(var file in files)
         {
-          dialog.RhsFilePath = file;
-          dialog.ResolveBackUp(RunMode.Interactive, out var _);
+          viewModel.RhsFilePath = file;
+          viewModel.ResolveBackUp(RunMode.Interactive, out var _);
         }
-        MigrationAssistantDialog.Resolve(dialog);
+        MigrationAssistantDialog.Resolve(viewModel);
       });
     }
 
