@@ -100,12 +100,12 @@ public class TestBillInstanceDefinitionGeometry : Command
                     mod = doc2.InstanceDefinitions.ModifySourceArchive(idx, file, InstanceDefinitionUpdateType.Linked, true);
                 ok &= Check("ModifySourceArchive -> Linked", mod);
 
-                InstanceDefinition id = doc2.InstanceDefinitions[idx];
+                InstanceDefinition idef = doc2.InstanceDefinitions[idx];
                 // These are set after linking, so writing them to the file shows they belong to
                 // the definition and are not reset by the link.
-                id.LayerStyle = InstanceDefinitionLayerStyle.Reference;
-                id.SkipNestedLinkedDefinitions = true;
-                ok &= Check("doc-side UpdateType == Linked", id.UpdateType == InstanceDefinitionUpdateType.Linked);
+                idef.LayerStyle = InstanceDefinitionLayerStyle.Reference;
+                idef.SkipNestedLinkedDefinitions = true;
+                ok &= Check("doc-side UpdateType == Linked", idef.UpdateType == InstanceDefinitionUpdateType.Linked);
                 ok &= Check("wrote linked master", doc2.WriteFile(linkedFile, new FileWriteOptions()));
             }
 
