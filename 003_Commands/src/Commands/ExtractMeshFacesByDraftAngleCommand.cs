@@ -48,11 +48,11 @@ namespace Commands.Commands
       // The selection is remembered because picking the mesh clears it; SelectFaces mode restores
       // it afterwards.
       var selected_objects = doc.Objects.GetObjectList(settings).ToList();
-      var unselect_indices = new List<RhinoObject>(selected_objects.Count);
+      var selected_objects_to_restore = new List<RhinoObject>(selected_objects.Count);
       for(int i=0; i<selected_objects.Count; i++)
       {
         RhinoObject rhObj = selected_objects[i];
-        unselect_indices.Add(rhObj);
+        selected_objects_to_restore.Add(rhObj);
       }
 
       // get selected       
@@ -114,7 +114,7 @@ namespace Commands.Commands
         case CommandMode.SelectFaces:
           var rh_obj = objref.Object();
           // now restore the originally selected objects in document
-          foreach (RhinoObject obj in unselect_indices)
+          foreach (RhinoObject obj in selected_objects_to_restore)
           {
             // The picked mesh is skipped because its faces are selected separately as components
             // just below.
