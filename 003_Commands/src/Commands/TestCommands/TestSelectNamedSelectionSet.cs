@@ -41,17 +41,17 @@ namespace Commands.Commands.TestCommands
     {
       // The selection set must be assigned before the command runs; without one the command
       // cancels and selects nothing.
-      var eto_vm = SelectionSetItem;
-      if (eto_vm == null)
+      var selectionSet = SelectionSetItem;
+      if (selectionSet == null)
         return Result.Cancel;
 
       // Redraw stays off while the objects are selected, then is turned back on with a single
       // redraw at the end.
       doc.Views.RedrawEnabled = false;
-      if (eto_vm.Grips.GripList.Any())
+      if (selectionSet.Grips.GripList.Any())
       {
         // Distinct removes duplicate grip entries before their object ids are collected.
-        var ids = from i in eto_vm.Grips.GripList.ToList().Distinct()
+        var ids = from i in selectionSet.Grips.GripList.ToList().Distinct()
                   select i.Id;
         SelectObjectsFromGuids(doc.RuntimeSerialNumber, ids);
       }
