@@ -84,12 +84,12 @@ namespace Commands.Commands
       }
       // The saved bold and italic come from the first character's font, which is the state
       // actually applied to the text.
-      var scriptsBoldItalic = text.FirstCharFont;
+      var firstCharFont = text.FirstCharFont;
 
       Settings.SetString("TextObjectFont", model.SelectedFontQuartetName);
       Settings.SetString("TextObjectString", text.PlainText);
-      Settings.SetBool("TextObjectScriptedBold", scriptsBoldItalic.Bold);
-      Settings.SetBool("TextObjectScriptedItalic", scriptsBoldItalic.Italic);
+      Settings.SetBool("TextObjectScriptedBold", firstCharFont.Bold);
+      Settings.SetBool("TextObjectScriptedItalic", firstCharFont.Italic);
       Settings.SetDouble("TextObjectHeight", model.TextHeight);
       Settings.SetInteger("TextObjectType", model.TextObjectType);
       Settings.SetDouble("TextObjectThickness", model.TextObjectThickness);
