@@ -28,8 +28,8 @@ namespace Commands.Commands
         return go.CommandResult();
 
       // SubObjectSelect is off, so the first selected object is the whole point cloud.
-      var rhObj = go.Object(0);
-      var point_cloud = rhObj.PointCloud();
+      var objref = go.Object(0);
+      var point_cloud = objref.PointCloud();
       if (null == point_cloud)
         return Result.Failure;
 
@@ -87,12 +87,12 @@ namespace Commands.Commands
 
       if (rc == Result.Success)
       {
-        var pt = task.Result;
+        var reduced_cloud = task.Result;
         // The cloud is replaced only with a valid result. The success message reports what was
         // requested, not what the returned cloud actually contains.
-        if (pt?.IsValid == true)
+        if (reduced_cloud?.IsValid == true)
         {
-          doc.Objects.Replace(rhObj, pt);
+          doc.Objects.Replace(objref, reduced_cloud);
           doc.Views.Redraw();
 
           int num_removed = count - points_to_keep;
