@@ -68,14 +68,14 @@ namespace Commands.Commands
             //draw the first knot and keep track of the previous
             Point3d firstKnotPt = nurbCurve.PointAt(nurbCurve.Knots[0]);
             e.Display.DrawPoint(firstKnotPt, curveColor);
-            var knotCurve = nurbCurve.Knots;
+            var knots = nurbCurve.Knots;
 
             //iterate from the second knot
-            for (int j = 1; j < knotCurve.Count; j++)
+            for (int j = 1; j < knots.Count; j++)
             {
               //if the distance between the two knots is bigger than tolerance
               //then draw a new knot point
-              if (Math.Abs(knotCurve[j] - knotCurve[j- 1]) > RhinoMath.SqrtEpsilon)
+              if (Math.Abs(knots[j] - knots[j- 1]) > RhinoMath.SqrtEpsilon)
               {
                 firstKnotPt = nurbCurve.PointAt(nurbCurve.Knots[j]);
                 e.Display.DrawPoint(firstKnotPt, curveColor);
