@@ -66,21 +66,21 @@ namespace Commands.Commands
         if (result != Result.Success)
           return result;
 
-        Curve rc;
+        Curve curve;
         if (count == 0)
         {
           curveRef0 = go.Object(0);
           // Highlights the first curve so the user can see which one will be kept.
           curveRef0.Object().Select(false);
-          rc = curveRef0.Curve();
+          curve = curveRef0.Curve();
         }
         else
         {
           curveRef1 = go.Object(0);
-          rc = curveRef1.Curve();
+          curve = curveRef1.Curve();
         }
 
-        if (rc == null)
+        if (curve == null)
         {
           curveRef0 = null;
           curveRef1 = null;
