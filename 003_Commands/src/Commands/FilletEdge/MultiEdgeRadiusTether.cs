@@ -20,11 +20,11 @@ namespace Commands.Commands.FilletEdge
             {
                 if (Tethers[i] is BrepEdgeTether) 
                 {
-                    var ebrep = (BrepEdgeTether)Tethers[i];
-                    if( ebrep.Edge.Brep == edge.Brep) { 
-                        if(ebrep.Edge.ComponentIndex().Index == edge.ComponentIndex().Index)
+                    var edgeTether = (BrepEdgeTether)Tethers[i];
+                    if( edgeTether.Edge.Brep == edge.Brep) { 
+                        if(edgeTether.Edge.ComponentIndex().Index == edge.ComponentIndex().Index)
                         {
-                            if(ebrep.Edge.ComponentIndex().ComponentIndexType == edge.ComponentIndex().ComponentIndexType)
+                            if(edgeTether.Edge.ComponentIndex().ComponentIndexType == edge.ComponentIndex().ComponentIndexType)
                             {
                                 return i;
                             }
@@ -48,10 +48,10 @@ namespace Commands.Commands.FilletEdge
         /// </summary>
         public void Toggle(BrepEdge edge)
         {
-            int value = FindTether(edge);
-            if (value > -1)
+            int index = FindTether(edge);
+            if (index > -1)
             {
-                Tethers.RemoveAt(value);
+                Tethers.RemoveAt(index);
                 return;
             }
             var edgeTether = new BrepEdgeTether(edge);
