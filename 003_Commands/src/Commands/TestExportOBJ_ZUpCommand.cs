@@ -35,9 +35,9 @@ namespace Commands.Commands
             if (GetResult.Object != rc)
                 return go.CommandResult();
 
-            Eto.Forms.SaveFileDialog fileWorker = new Eto.Forms.SaveFileDialog();
-            fileWorker.FileName = "test.obj";
-            if (Eto.Forms.DialogResult.Ok != fileWorker.ShowDialog(Rhino.UI.RhinoEtoApp.MainWindow))
+            Eto.Forms.SaveFileDialog saveDialog = new Eto.Forms.SaveFileDialog();
+            saveDialog.FileName = "test.obj";
+            if (Eto.Forms.DialogResult.Ok != saveDialog.ShowDialog(Rhino.UI.RhinoEtoApp.MainWindow))
                 return Result.Cancel;
 
             FileObjWriteOptions options = new FileObjWriteOptions(new FileWriteOptions());
@@ -53,7 +53,7 @@ namespace Commands.Commands
                     meshes.Add(mesh);
             }
 
-            FileObj.Write(fileWorker.FileName, meshes.ToArray(), options);
+            FileObj.Write(saveDialog.FileName, meshes.ToArray(), options);
             return Result.Success;
         }
     }
