@@ -73,20 +73,20 @@ namespace Commands.Commands
         /// </summary>
         static Transform ScaleToBoundingBoxes(GeometryBase geometryBaseOne, GeometryBase geometryBaseTwo, Plane scalePlane)
         {
-            var subDBoundingBox = geometryBaseOne.GetBoundingBox(scalePlane);
-            var transformMeshBoundingbox = geometryBaseTwo.GetBoundingBox(scalePlane);
+            var meshBoundingBox = geometryBaseOne.GetBoundingBox(scalePlane);
+            var subDBoundingBox = geometryBaseTwo.GetBoundingBox(scalePlane);
+
+            var meshWidth = meshBoundingBox.Max.X - meshBoundingBox.Min.X;
+            var meshHeight = meshBoundingBox.Max.Y - meshBoundingBox.Min.Y;
+            var meshDepth = meshBoundingBox.Max.Z - meshBoundingBox.Min.Z;
 
             var subDWidth = subDBoundingBox.Max.X - subDBoundingBox.Min.X;
-            var subDHight = subDBoundingBox.Max.Y - subDBoundingBox.Min.Y;
+            var subDHeight = subDBoundingBox.Max.Y - subDBoundingBox.Min.Y;
             var subDDepth = subDBoundingBox.Max.Z - subDBoundingBox.Min.Z;
 
-            var meshWidth = transformMeshBoundingbox.Max.X - transformMeshBoundingbox.Min.X;
-            var meshHeight = transformMeshBoundingbox.Max.Y - transformMeshBoundingbox.Min.Y;
-            var meshDepth = transformMeshBoundingbox.Max.Z - transformMeshBoundingbox.Min.Z;
-
-            var xRatio = subDWidth / meshWidth;
-            var yRatio = subDHight / meshHeight;
-            var zRatio = subDDepth / meshDepth;
+            var xRatio = meshWidth / subDWidth;
+            var yRatio = meshHeight / subDHeight;
+            var zRatio = meshDepth / subDDepth;
             return Transform.Scale(scalePlane, xRatio, yRatio, zRatio);
         }
     }
