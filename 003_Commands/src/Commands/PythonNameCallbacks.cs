@@ -49,11 +49,11 @@ namespace Commands.Commands
             _pythonElmo.SetVariable("_preserve_tangents", preserveTangents);
             _pythonElmo.SetVariable("_rebuilt_curve", 0);
             _pythonElmo.ExecuteScript(_elmoString);
-            var rc = _pythonElmo.GetVariable("_rebuilt_curve") as Curve;
-            if (rc != null)
+            var rebuiltCurve = _pythonElmo.GetVariable("_rebuilt_curve") as Curve;
+            if (rebuiltCurve != null)
             {
                 args.Set("result", (int)Rhino.Commands.Result.Success);
-                args.Set("rebuiltCurve", rc);
+                args.Set("rebuiltCurve", rebuiltCurve);
             }
         }
     }
