@@ -21,8 +21,8 @@ namespace Commands.Commands.Layouts
       // the command line.
       if (mode == RunMode.Interactive)
       {
-        LayoutExportDialog result = new LayoutExportDialog(doc);
-        return result.ExportResult;
+        LayoutExportDialog dialog = new LayoutExportDialog(doc);
+        return dialog.ExportResult;
       }
       return RunScripted(doc);
     }
