@@ -13,10 +13,10 @@ namespace Commands.Commands
 
         protected override Result RunCommand(Rhino.RhinoDoc doc, RunMode mode)
         {
-            Eto.Forms.SaveFileDialog fileWorker = new Eto.Forms.SaveFileDialog();
+            Eto.Forms.SaveFileDialog saveDialog = new Eto.Forms.SaveFileDialog();
             // Only a suggested name; the path written is the one chosen in the dialog.
-            fileWorker.FileName = @"test2007.dwg";
-            if ( Eto.Forms.DialogResult.Ok != fileWorker.ShowDialog(RhinoEtoApp.MainWindow))
+            saveDialog.FileName = @"test2007.dwg";
+            if ( Eto.Forms.DialogResult.Ok != saveDialog.ShowDialog(RhinoEtoApp.MainWindow))
                 return Result.Cancel;
 
             FileDwgWriteOptions options = new FileDwgWriteOptions();
@@ -32,7 +32,7 @@ namespace Commands.Commands
             // object.
             var dictionary = options.ToDictionary();
 
-            doc.Export(fileWorker.FileName, dictionary);
+            doc.Export(saveDialog.FileName, dictionary);
 
             return Result.Success;
         }
