@@ -11,16 +11,16 @@ namespace Commands.Commands
 
         protected override Result RunCommand(Rhino.RhinoDoc doc, RunMode mode)
         {
-            Eto.Forms.OpenFileDialog fileWorker = new Eto.Forms.OpenFileDialog();
+            Eto.Forms.OpenFileDialog openDialog = new Eto.Forms.OpenFileDialog();
             // Only a suggested name; the file read is the one picked in the dialog.
-            fileWorker.FileName = @"test.sldasm";
-            if (Eto.Forms.DialogResult.Ok != fileWorker.ShowDialog(RhinoEtoApp.MainWindow))
+            openDialog.FileName = @"test.sldasm";
+            if (Eto.Forms.DialogResult.Ok != openDialog.ShowDialog(RhinoEtoApp.MainWindow))
                 return Result.Cancel;
 
             // Default read options are used as they are.
             FileSwReadOptions options = new FileSwReadOptions();
 
-            FileSW.Read(fileWorker.FileName, doc, options);
+            FileSW.Read(openDialog.FileName, doc, options);
 
             return Result.Success;
         }
