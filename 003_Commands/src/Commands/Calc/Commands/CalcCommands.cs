@@ -113,26 +113,26 @@ namespace Commands.Commands.Calc.Commands
       if (go.CommandResult() != Result.Success)
         return go.CommandResult();
 
-      var result = go.Option();
-      if (result == null)
+      var option = go.Option();
+      if (option == null)
         return Result.Failure;
 
       // Showing forces this command's mode — a user choice (Show / Toggle) needs the panel in
       // this mode, while a toggle-to-closed needs no forcing.
-      if (result.Index == idxShow)
+      if (option.Index == idxShow)
       {
         // Show on an already open panel still forces the mode.
         if (!open)
           Panels.OpenPanel(guid);
         ForceMode();
       }
-      else if (result.Index == idxHide)
+      else if (option.Index == idxHide)
       {
         // Hide on an already hidden panel does nothing and still succeeds.
         if (open)
           Panels.ClosePanel(guid);
       }
-      else if (result.Index == idxToggle)
+      else if (option.Index == idxToggle)
       {
         if (open)
           Panels.ClosePanel(guid);
