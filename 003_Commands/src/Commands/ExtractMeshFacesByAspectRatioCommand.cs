@@ -43,10 +43,10 @@ namespace Commands.Commands
       var mesh = obj.Mesh();
       if (null == mesh)
         return Result.Failure;
-      int rc = mesh.CollapseFacesByByAspectRatio(aspectRatio);
-      if (mesh.IsValid && 0 < rc)
+      int faces_processed = mesh.CollapseFacesByByAspectRatio(aspectRatio);
+      if (mesh.IsValid && 0 < faces_processed)
       {
-        ExtractMeshFacesByEdgeLengthCommand.ReportDetailsToUser(rc, CommandMode.Collapse);
+        ExtractMeshFacesByEdgeLengthCommand.ReportDetailsToUser(faces_processed, CommandMode.Collapse);
         doc.Objects.Replace(obj.ObjectId, mesh);
         doc.Views.Redraw();
         return Result.Success;
