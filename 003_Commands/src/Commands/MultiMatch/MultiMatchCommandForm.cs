@@ -133,8 +133,8 @@ namespace Commands.Commands.MultiMatch
 
                 if (e.Display.DisplayPipelineAttributes.EnglishName != "Wireframe" && e.Display.DisplayPipelineAttributes.EnglishName != "Ghosted")
                 {
-                    var display = new Rhino.Display.DisplayMaterial(System.Drawing.Color.LightGray, System.Drawing.Color.White, System.Drawing.Color.White, System.Drawing.Color.Black, 30.0, 0.0);
-                    e.Display.DrawBrepShaded(m_command.previewSurface.ToBrep(), display);
+                    var material = new Rhino.Display.DisplayMaterial(System.Drawing.Color.LightGray, System.Drawing.Color.White, System.Drawing.Color.White, System.Drawing.Color.Black, 30.0, 0.0);
+                    e.Display.DrawBrepShaded(m_command.previewSurface.ToBrep(), material);
                 }
 
                 var selectedEdgePen = new Rhino.Display.DisplayPen
