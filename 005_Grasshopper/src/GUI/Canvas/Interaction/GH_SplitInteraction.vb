@@ -375,8 +375,7 @@ Namespace Grasshopper.GUI.Canvas.Interaction
 
     End Function
     ''' <summary>
-    ''' Vertical form of the same outline. Here x0 to x3 are X values and the head lies below the
-    ''' tip.
+    ''' Vertical form of the same outline: x0 to x3 are X values and the head lies below the tip.
     ''' </summary>
     Private Function ArrowUp(ByVal basex As Integer, ByVal basey As Integer, ByVal tipy As Integer) As Drawing2D.GraphicsPath
 
