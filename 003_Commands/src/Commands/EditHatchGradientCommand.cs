@@ -330,8 +330,7 @@ namespace Commands.Commands
       {
         get_opt.ClearCommandOptions();
 
-        // The upper bound equals int.MaxValue; the lower bound of 1.0 keeps the typed repeat
-        // positive.
+        // The lower bound of 1.0 keeps the typed repeat positive.
         double max_repeat = int.MaxValue;
         var repeat_opt = new OptionDouble(repeat, 1.0, max_repeat);
 
