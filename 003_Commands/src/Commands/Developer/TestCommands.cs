@@ -97,8 +97,7 @@ namespace Commands.Commands.Developer
         SetSettings();
       };
 
-      // This button is labelled Reset. Zeroing both sliders gives MapScale 1 on both axes while
-      // the controls stay on screen.
+      // Zeroing both sliders gives MapScale 1 on both axes while the controls stay on screen.
       var _resetButton = new UserInterfaceButton()
       {
         BoundToActiveView = true,
@@ -122,8 +121,8 @@ namespace Commands.Commands.Developer
         HorizontalAlignment = ControlHorizontalAlignment.Left,
         VerticalAlignment = ControlVerticalAlignment.Bottom,
       };
-      // This button is labelled Close. It unhooks the view handler before removing the controls,
-      // so a later mode change no longer stretches anything.
+      // Closing unhooks the view handler before removing the controls, so a later mode change no
+      // longer stretches anything.
       _closeButton.Click += (s, e) =>
       {
         RhinoView.Modified -= OnViewModified;
