@@ -145,8 +145,7 @@ Namespace Grasshopper.Rhinoceros.Display.Params
       ' Preselect only when exactly one value is stored. Source 0 selects By Layer, 3 By Parent, 1
       ' By Object and 4 Custom. Any other source leaves nothing selected.
       If Me.PersistentData.Count() = 1 Then
-        Dim storedColor As ItemDisplayColor = displayColor
-        Dim storedSource = storedColor?.Source
+        Dim storedSource = displayColor?.Source
         If storedSource.HasValue AndAlso storedSource = ItemColorSource.ColorFromLayer Then cbox.SelectedIndex = 0
         If storedSource.HasValue AndAlso storedSource = ItemColorSource.ColorFromParent Then cbox.SelectedIndex = 1
         If storedSource.HasValue AndAlso storedSource = ItemColorSource.ColorFromObject Then cbox.SelectedIndex = 2
