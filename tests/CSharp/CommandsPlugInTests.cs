@@ -85,6 +85,26 @@ namespace Tests
       }
     }
     [Fact]
+    public void ProtocolLinkAsksBeforeItDownloadsAndOpensTheLinkedFile()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        // A web page raises the link with the file to fetch: the user is asked first, and No fetches nothing.
+        var file = new System.Uri(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "linked.3dm")).AbsoluteUri;
+        string asked = null;
+        System.EventHandler<Eto.Headless.ShowingEventArgs> answer = (sender, e) => { asked = e.Text; e.Result = Eto.Forms.DialogResult.No; };
+        Eto.Headless.HeadlessPlatform.Showing += answer;
+        try
+        {
+          var args = new Rhino.Runtime.NamedParametersEventArgs();
+          args.Set("url", "rhino://file/open?url=" + file);
+          Assert.True(Rhino.Runtime.HostUtils.ExecuteNamedCallback("ProtocolHandler", args));
+        }
+        finally { Eto.Headless.HeadlessPlatform.Showing -= answer; }
+        Assert.Contains(file, asked);
+      }
+    }
+    [Fact]
     public void LicensesPageListsNoLicenceWhileTheLicenceServiceRefuses()
     {
       using (var s = new CommandsTests.Session())

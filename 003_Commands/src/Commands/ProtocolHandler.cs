@@ -71,6 +71,9 @@ namespace Commands.Commands
         {
             if (string.IsNullOrWhiteSpace(url))
                 return null;
+            // Any web page can raise the link with any url: download and open the file only when the user agrees
+            if (Dialogs.ShowMessage($"Download and open {url}?", "Open File", ShowMessageButton.YesNo, ShowMessageIcon.Question) != ShowMessageResult.Yes)
+                return null;
             var rhinoDownloadsPath = GetDownloadsFolder();
 
             // get the filename from the url, and create the full download path for the file
