@@ -85,6 +85,26 @@ namespace Tests
       }
     }
     [Fact]
+    public void NamedSelectionsReadTheirStoredArchiveAndRefuseAnyOtherType()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Doc.Objects.FindId(s.Doc.Objects.AddPoint(new Point3d(0, 0, 0))).Select(true);
+        s.Run("-NamedSelections Save Corner");
+        var saved = (Commands.ViewModels.NamedSelectionsViewModel)s.Doc.RuntimeData.GetValue(typeof(Commands.ViewModels.NamedSelectionsViewModel), d => null);
+        saved.SaveSelections();
+
+        // The archive the document stores reads back; one that holds another type is refused.
+        var read = new Commands.ViewModels.NamedSelectionsViewModel(s.Doc.RuntimeSerialNumber) { ArchiveBytes = saved.ArchiveBytes };
+        read.ReadSavedNamedSelectionArray();
+        Assert.Single(read.TreeGridCollection);
+        var other = new System.IO.MemoryStream();
+        new System.Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(other, new System.Collections.Generic.List<string> { "Corner" });
+        read = new Commands.ViewModels.NamedSelectionsViewModel(s.Doc.RuntimeSerialNumber) { ArchiveBytes = other.ToArray() };
+        Assert.Throws<System.Runtime.Serialization.SerializationException>(() => read.ReadSavedNamedSelectionArray());
+      }
+    }
+    [Fact]
     public void ProtocolLinkAsksBeforeItDownloadsAndOpensTheLinkedFile()
     {
       using (var s = new CommandsTests.Session())

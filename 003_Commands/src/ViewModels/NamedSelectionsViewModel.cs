@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Runtime.Serialization;
 using System.Runtime.Serialization.Formatters.Binary;
 using Rhino;
 using Rhino.Commands;
@@ -329,7 +330,7 @@ namespace Commands.ViewModels
 
       if (ArchiveBytes != null && ArchiveBytes.Any())
       {
-        var formatter = new BinaryFormatter();
+        var formatter = new BinaryFormatter { Binder = new NamedSelectionsBinder() };
         var stream = new MemoryStream(ArchiveBytes);
         if (!(formatter.Deserialize(stream) is List<NamedSelection> list))
         {
@@ -1690,6 +1691,27 @@ namespace Commands.ViewModels
         if (!(SelectedItem is NsGridItem tgi))
           return false;
         return tgi.Parent == null;
+      }
+    }
+
+    /// <summary>
+    /// Admits only the types SaveSelections writes, so a document's archive makes no other type.
+    /// </summary>
+    private sealed class NamedSelectionsBinder : SerializationBinder
+    {
+      private static readonly Type[] g_types =
+      {
+        typeof(List<NamedSelection>), typeof(NamedSelection), typeof(List<NsStandardObject>), typeof(NsStandardObject),
+        typeof(List<NsSubObject>), typeof(NsSubObject), typeof(NsGripObject), typeof(List<NsGridChildObject>), typeof(NsGridChildObject),
+        typeof(Guid), typeof(ObjectType), typeof(ComponentIndexType), typeof(ComponentIndex), typeof(GripObjectExtensions.GripType)
+      };
+
+      public override Type BindToType(string assemblyName, string typeName)
+      {
+        var type = g_types.FirstOrDefault(t => t.FullName == typeName) ?? Type.GetType(typeName + ", " + assemblyName, false);
+        if (!g_types.Contains(type))
+          throw new SerializationException($"Type {typeName} is not permitted.");
+        return type;
       }
     }
   }
