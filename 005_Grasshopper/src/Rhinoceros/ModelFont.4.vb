@@ -253,7 +253,7 @@ Namespace Grasshopper.Rhinoceros
             If buffer IsNot Nothing AndAlso buffer.Length > 0 Then
               Dim context = New StreamingContext(StreamingContextStates.All, Nothing)
               Dim memstream = New MemoryStream(buffer, False)
-              Dim formatter = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter(Nothing, context)
+              Dim formatter = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter(Nothing, context) With {.Binder = New FontBinder()}
               serializable = TryCast(formatter.Deserialize(memstream), Font)
               memstream.Close()
               Return True
@@ -270,6 +270,18 @@ Namespace Grasshopper.Rhinoceros
       reader.AddMessage("Failed to read a typographic font.", GH_Message_Type.error)
       Return False
     End Function
+
+    ''' <summary>Admits only the font and the plain values it is written as.</summary>
+    Private NotInheritable Class FontBinder
+      Inherits SerializationBinder
+      Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+        If typeName = GetType(Font).FullName Then Return GetType(Font)
+        Dim t As Type = Type.GetType(typeName & ", " & assemblyName, False)
+        Dim e As Type = If(t IsNot Nothing AndAlso t.IsArray, t.GetElementType(), t)
+        If e IsNot Nothing AndAlso (e.IsPrimitive OrElse e.IsEnum OrElse e Is GetType(String)) Then Return t
+        Throw New SerializationException(String.Format("Type {0} is not permitted.", typeName))
+      End Function
+    End Class
 
 #End Region
 
