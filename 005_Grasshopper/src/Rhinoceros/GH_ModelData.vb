@@ -512,7 +512,7 @@ Namespace Grasshopper.Rhinoceros
             Dim options As New Rhino.FileIO.SerializationOptions With {.RhinoVersion = version, .WriteUserData = userData}
             Dim stream_context As New Runtime.Serialization.StreamingContext(Runtime.Serialization.StreamingContextStates.All, options)
             Dim memory_stream As New IO.MemoryStream(data)
-            Dim binary_formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter(Nothing, stream_context)
+            Dim binary_formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter(Nothing, stream_context) With {.Binder = New StoredTypeBinder(GetType(T))}
             serializable = TryCast(binary_formatter.Deserialize(memory_stream), T)
 
             memory_stream.Close()
@@ -560,11 +560,30 @@ Namespace Grasshopper.Rhinoceros
 
             Dim stream_context As New Runtime.Serialization.StreamingContext(Runtime.Serialization.StreamingContextStates.All, options)
             Dim memory_stream As New IO.MemoryStream(data)
-            Dim binary_formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter(Nothing, stream_context)
+            Dim binary_formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter(Nothing, stream_context) With {.Binder = New StoredTypeBinder(GetType(Rhino.DocObjects.Font))}
             serializable = TryCast(binary_formatter.Deserialize(memory_stream), Rhino.DocObjects.Font)
             memory_stream.Close()
             Return True
         End Function
+
+        '''<summary>Admits only the type that is read, types derived from it, and the plain values they are written as.</summary>
+        Private NotInheritable Class StoredTypeBinder
+            Inherits Runtime.Serialization.SerializationBinder
+
+            Private ReadOnly m_type As Type
+
+            Public Sub New(admitted As Type)
+                m_type = admitted
+            End Sub
+
+            Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+                Dim t As Type = If(m_type.Assembly.GetType(typeName, False), Type.GetType(typeName & ", " & assemblyName, False))
+                If t IsNot Nothing AndAlso m_type.IsAssignableFrom(t) Then Return t
+                Dim e As Type = If(t IsNot Nothing AndAlso t.IsArray, t.GetElementType(), t)
+                If e IsNot Nothing AndAlso (e.IsPrimitive OrElse e.IsEnum OrElse e Is GetType(String)) Then Return t
+                Throw New Runtime.Serialization.SerializationException(String.Format("Type {0} is not permitted.", typeName))
+            End Function
+        End Class
 
 
 #End Region
