@@ -210,12 +210,24 @@ Public NotInheritable Class GH_ModelFont
     Dim context As New StreamingContext(StreamingContextStates.All, so)
 
     Dim mem As New MemoryStream(data)
-    Dim bin As New BinaryFormatter(Nothing, context)
+    Dim bin As New BinaryFormatter(Nothing, context) With {.Binder = New FontBinder()}
     serializable = TryCast(bin.Deserialize(mem), Rhino.DocObjects.Font)
     mem.Close()
 
     Return True
   End Function
+
+  ''' <summary>Admits only the font and the plain values it is written as.</summary>
+  Private NotInheritable Class FontBinder
+    Inherits SerializationBinder
+    Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+      If typeName = GetType(Rhino.DocObjects.Font).FullName Then Return GetType(Rhino.DocObjects.Font)
+      Dim t As Type = Type.GetType(typeName & ", " & assemblyName, False)
+      Dim e As Type = If(t IsNot Nothing AndAlso t.IsArray, t.GetElementType(), t)
+      If e IsNot Nothing AndAlso (e.IsPrimitive OrElse e.IsEnum OrElse e Is GetType(String)) Then Return t
+      Throw New SerializationException(String.Format("Type {0} is not permitted.", typeName))
+    End Function
+  End Class
 
 #End Region
 
