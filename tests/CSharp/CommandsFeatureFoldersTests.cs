@@ -51,6 +51,32 @@ namespace Tests
     }
 
     [Fact]
+    public void ArrayCrvEditCommittedWithNoCopiesShowsTheArrayAgain()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var box = s.Doc.Objects.AddBrep(new Box(Plane.WorldXY, new Interval(-0.5, 0.5), new Interval(-0.5, 0.5), new Interval(0, 1)).ToBrep());
+        var path = s.Doc.Objects.AddLine(new Point3d(0, 0, 0), new Point3d(40, 0, 0));
+        s.Run("-ArrayCrv " + box + " \"\" \"\" " + path + " Count=3 \"\"");
+        var copies = s.Doc.Objects.Where(o => o.Id != box && o.Id != path).ToList();
+        Assert.Equal(3, copies.Count);
+        s.Doc.Objects.Select(copies.Select(c => c.Id));
+        // Block mode with no block picked leaves nothing to place.
+        EventHandler<ShowingEventArgs> answer = (sender, e) =>
+        {
+          if (!(e.Widget is Rhino.UI.Forms.CommandDialog dialog)) return;
+          var vm = (global::Commands.Commands.ArrayCurveAdvanced.ArrayCurveAdvancedViewModel)dialog.GetType().GetField("ViewModel").GetValue(dialog);
+          vm.ModeSelectedIndex = 1;
+          dialog.OkButton.PerformClick();
+        };
+        HeadlessPlatform.Showing += answer;
+        try { s.Run("ArrayCrv"); }
+        finally { HeadlessPlatform.Showing -= answer; }
+        Assert.All(copies, c => Assert.False(s.Doc.Objects.FindId(c.Id).IsHidden));
+      }
+    }
+
+    [Fact]
     public void NewEtoMeshDialogOpensTheMeshPageOfTheLastPickedStyle()
     {
       using (var s = new CommandsTests.Session())

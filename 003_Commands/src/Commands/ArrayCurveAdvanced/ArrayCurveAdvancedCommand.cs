@@ -105,7 +105,7 @@ namespace Commands.Commands.ArrayCurveAdvanced
       var result = dlg.ShowSemiModal(doc, RhinoEtoApp.MainWindow);
       // An empty commit counts as a cancel.
       if (result == Result.Success && m_view_model.GripTransforms.Count == 0)
-        return Result.Cancel;
+        result = Result.Cancel;
 
       if (result != Result.Success)
       {
