@@ -78,6 +78,15 @@ namespace Tests
     }
 
     [Fact]
+    public void AuditOfAFileThatIsNoModelFileReturnsThatItWontOpen()
+    {
+      var path = Path.Combine(Path.GetTempPath(), "audit-" + Guid.NewGuid().ToString("N") + ".3dm");
+      File.WriteAllText(path, "not a model file");
+      try { Assert.Equal(1, new Audit.FileAuditor().Audit3dmFile(path, string.Empty, null, System.Threading.CancellationToken.None)); }
+      finally { File.Delete(path); }
+    }
+
+    [Fact]
     public void ExportedLayoutImportsIntoAnotherDocument()
     {
       using (var s = new CommandsTests.Session())

@@ -1174,6 +1174,9 @@ namespace Commands.Commands.Audit3dmFile
       var plugList = new List<File3dmPlugInDetails>();
       using (var file = File3dm.Read(FilePath, (File3dm.TableTypeFilter)0x2B9C4u, File3dm.ObjectTypeFilter.None))
       {
+        if (file == null)
+          return success;
+
         foreach (var l in file.AllLayers)
         {
           if (l == null) continue;
