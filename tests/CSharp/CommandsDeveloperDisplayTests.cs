@@ -80,12 +80,13 @@ namespace Tests
         var id = Rhino.UI.DialogPanels.DisplayPropertiesPanel.PanelId;
         s.Run("-DisplayProperties Visible=Yes");
         Assert.True(Rhino.UI.Panels.IsPanelVisible(id));
-        s.Run("-DisplayProperties Visible=No");
-        Assert.False(Rhino.UI.Panels.IsPanelVisible(id));
-        // Enter switches the panel over.
+        // Enter keeps the panel as it is.
         s.Run("-DisplayProperties \"\"");
         Assert.True(Rhino.UI.Panels.IsPanelVisible(id));
-        Rhino.UI.Panels.ClosePanel(id);
+        s.Run("-DisplayProperties Visible=No");
+        Assert.False(Rhino.UI.Panels.IsPanelVisible(id));
+        s.Run("-DisplayProperties \"\"");
+        Assert.False(Rhino.UI.Panels.IsPanelVisible(id));
       }
     }
 

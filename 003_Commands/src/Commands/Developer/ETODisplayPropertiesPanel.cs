@@ -41,7 +41,7 @@ namespace Commands.Commands.Developer
         // whole command.
         while (true)
         {
-          option_bool = new OptionToggle(false, Rhino.UI.Localization.LocalizeString("Yes", 3602), Rhino.UI.Localization.LocalizeString("No", 3603));
+          option_bool = new OptionToggle(visible, Rhino.UI.Localization.LocalizeString("No", 3603), Rhino.UI.Localization.LocalizeString("Yes", 3602));
           go = new GetOption();
           go.AcceptNothing(true);
           go.SetCommandPrompt(Rhino.UI.Localization.LocalizeString("Enter display option", 3604));
@@ -58,12 +58,11 @@ namespace Commands.Commands.Developer
           visible = option_bool.CurrentValue;
         }
 
-        // The panel is closed when visible is true and opened when it is false, so choosing
-        // Visible=Yes closes it.
+        // The panel is opened when visible is true and closed when it is false.
         if (visible)
-          Rhino.UI.Panels.ClosePanel(DisplayPropertiesPanel.PanelId);
-        else
           Rhino.UI.Panels.OpenPanel(DisplayPropertiesPanel.PanelId);
+        else
+          Rhino.UI.Panels.ClosePanel(DisplayPropertiesPanel.PanelId);
       }
 
       return Result.Success;
