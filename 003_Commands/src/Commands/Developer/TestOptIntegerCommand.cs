@@ -31,16 +31,12 @@ namespace Commands.Commands.Developer
         // The lower limit of 0 keeps the count from going negative.
         OptionInteger intOption = new OptionInteger(count, 0, int.MaxValue);
         idxIntOpt = go.AddOptionInteger("NumberOfItems", ref intOption);
-        // AddOptionInteger has already read the value, so the option is rebuilt from count on each
-        // pass.
-        intOption.Dispose();
 
         // Add a number option
         int idxDblOpt = -1;
         // Scaling is clamped to [0, 1].
         OptionDouble dblOption = new OptionDouble(scale, 0.0, 1.0);
         idxDblOpt = go.AddOptionDouble("Scaling", ref dblOption);
-        dblOption.Dispose();
 
         result = go.Get();
         // Each pass rebuilds the options, so the indices are compared against the ones from this
@@ -53,6 +49,11 @@ namespace Commands.Commands.Developer
           if(go.OptionIndex() == idxDblOpt)
             scale = go.Option().CurrentNumericValue;
         }
+
+        // The get reads and writes the options, so they are released only after it and its result
+        // are done; the options are rebuilt from count and scale on each pass.
+        intOption.Dispose();
+        dblOption.Dispose();
       } while (result != GetResult.Cancel);
 
       return Result.Success;
