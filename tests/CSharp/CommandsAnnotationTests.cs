@@ -228,6 +228,22 @@ namespace Tests
     }
 
     [Fact]
+    public void EditHatchGradientReflectsOnlyTheFillStylesNamedReflected()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var square = new PolylineCurve(new[] { new Point3d(0, 0, 0), new Point3d(4, 0, 0), new Point3d(4, 4, 0), new Point3d(0, 4, 0), new Point3d(0, 0, 0) });
+        var id = s.Doc.Objects.AddHatch(Hatch.Create(square, 0, 0, 1, 0.001)[0]);
+        s.Run("EditHatchGradient " + id + " \"\" FillStyle=LinearReflected \"\"");
+        Assert.True(((Hatch)s.Doc.Objects.FindId(id).Geometry).GetGradientFill().Repeat < 0);
+        s.Run("EditHatchGradient " + id + " \"\" FillStyle=RadialWrapped \"\"");
+        var fill = ((Hatch)s.Doc.Objects.FindId(id).Geometry).GetGradientFill();
+        Assert.Equal(Rhino.Display.GradientType.Radial, fill.GradientType);
+        Assert.True(fill.Repeat > 0);
+      }
+    }
+
+    [Fact]
     public void ScriptedSetCustomLinetypeGivesTheObjectItsOwnWidthAndPattern()
     {
       using (var s = new CommandsTests.Session())

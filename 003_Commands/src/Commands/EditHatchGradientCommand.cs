@@ -640,8 +640,8 @@ namespace Commands.Commands
 
     /// <summary>
     /// The returned index follows the order of fill_style_names and the cases in ApplyFillStyle. A
-    /// non-negative Repeat selects the odd index and a negative one the even index. Index 0 means
-    /// no gradient.
+    /// negative (reflected) Repeat selects the odd index and a non-negative one the even index.
+    /// Index 0 means no gradient.
     /// </summary>
     static int CurrentFillStyleIndex(bool gradientEnabled, ColorGradient g)
     {
@@ -649,8 +649,8 @@ namespace Commands.Commands
       bool isForward = g.Repeat >= 0.0;
       switch (g.GradientType)
       {
-        case GradientType.Linear: return isForward ? 1 : 2;
-        case GradientType.Radial: return isForward ? 3 : 4;
+        case GradientType.Linear: return isForward ? 2 : 1;
+        case GradientType.Radial: return isForward ? 4 : 3;
         default: return 0;
       }
     }
@@ -666,10 +666,10 @@ namespace Commands.Commands
         // Choosing Solid returns without touching working, so its stops and points are still there
         // if a gradient is enabled again.
         case 0: gradientEnabled = false; return;
-        case 1: gradientEnabled = true; working.GradientType = GradientType.Linear; reflected = false; break;
-        case 2: gradientEnabled = true; working.GradientType = GradientType.Linear; reflected = true; break;
-        case 3: gradientEnabled = true; working.GradientType = GradientType.Radial; reflected = false; break;
-        case 4: gradientEnabled = true; working.GradientType = GradientType.Radial; reflected = true; break;
+        case 1: gradientEnabled = true; working.GradientType = GradientType.Linear; reflected = true; break;
+        case 2: gradientEnabled = true; working.GradientType = GradientType.Linear; reflected = false; break;
+        case 3: gradientEnabled = true; working.GradientType = GradientType.Radial; reflected = true; break;
+        case 4: gradientEnabled = true; working.GradientType = GradientType.Radial; reflected = false; break;
       }
       // A zero or negative repeat magnitude is lifted to 1 before the reflected sign is applied.
       if (repeat <= 0.0)
