@@ -65,6 +65,17 @@ namespace Tests
     }
 
     [Fact]
+    public void ScriptedFindTextReplacesTheNewFindTextAfterItChanges()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var id = s.Doc.Objects.AddText(TextEntity.Create("cat dog", Plane.WorldXY, s.Doc.DimStyles.Current, false, 0, 0));
+        s.Run("-FindText MatchCase=No WholeWord=No Find=cat FindNext Find=dog Replace=fox ReplaceAll \"\"");
+        Assert.Equal("cat fox", TextOf(s, id));
+      }
+    }
+
+    [Fact]
     public void FindTextDialogReplacesAllWithTheTypedStrings()
     {
       using (var s = new CommandsTests.Session())

@@ -80,7 +80,7 @@ namespace Commands.Commands
 
         int option = go.OptionIndex();
         if (findStringIndex == option)
-          m_find_string = sFind.CurrentValue;
+          FindString = sFind.CurrentValue;
         else if (replStringIndex == option)
           m_repl_string = sRepl.CurrentValue;
         else if (findNextIndex == option)
