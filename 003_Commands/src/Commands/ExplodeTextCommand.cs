@@ -217,8 +217,7 @@ namespace Commands.Commands
       {
         switch (run.RunType)
         {
-          // A wrapped line is a single visual row, so it forms its own block.
-          case TextRunType.WordBreak:
+          // Only real line breaks end a block; the word breaks of a wrapped line stay in it.
           case TextRunType.NewLine:
           case TextRunType.NewParagraph:
             result.Add((lineIndex, current));
