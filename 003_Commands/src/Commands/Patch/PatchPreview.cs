@@ -17,12 +17,12 @@ namespace Commands.Commands.Patch
     /// <summary>
     /// Preview color for Background surfaces
     /// </summary>
-    private readonly Color _previewColor;
+    private readonly Color _previewColor = ApplicationSettings.ChooseOneObjectSettings.HighlightColor;
 
     /// <summary>
     /// Preview color for untrimmed points
     /// </summary>
-    private readonly Color _untrimmedColor;
+    private readonly Color _untrimmedColor = ApplicationSettings.AppearanceSettings.SelectedObjectColor;
 
     /// <summary>
     /// Caches the indicators for one Brep so they are rebuilt only when the patch instance changes.
