@@ -920,7 +920,7 @@ namespace Commands.Commands.TestCommands
         }
       }
 
-      public static string RhinoSettingFileExtension => RhinoSettingFileExtension;
+      public static string RhinoSettingFileExtension => ".rhsettings";
 
       public static string DefaultRhinoSettingsFileName =>
       $"Settings_{RhinoApp.Version.Major}_{OsName}{RhinoSettingFileExtension}";
