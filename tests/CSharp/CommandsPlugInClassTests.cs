@@ -80,6 +80,32 @@ namespace Tests
       }
     }
   
+    [Fact]
+    public void DeletingAHatchPatternOfASectionStyleWritesTheStyleOnSolidOnApply()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var cross = new HatchPattern { Name = "Cross", FillType = HatchPatternFillType.Lines };
+        cross.AddHatchLine(new HatchLine(0, Rhino.Geometry.Point2d.Origin, new Rhino.Geometry.Vector2d(0, 1), null));
+        var style = s.Doc.SectionStyles.Add(new SectionStyle { Name = "Cut", HatchIndex = s.Doc.HatchPatterns.Add(cross) });
+        var page = DocumentPage(s.Doc, "Hatch");
+        var panel = page.PageControl;
+        var grid = (Rhino.UI.Controls.HatchGrid)panel.GetType().GetField("m_hatch_grid", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(panel);
+        grid.SelectedPattern = s.Doc.HatchPatterns.FindName("Cross");
+        EventHandler<ShowingEventArgs> yes = (sender, e) => { if (e.Widget == null) e.Result = Eto.Forms.DialogResult.Yes; };
+        HeadlessPlatform.Showing += yes;
+        try { panel.GetType().GetMethod("DeleteSelectedHatchItems", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).Invoke(panel, null); }
+        finally { HeadlessPlatform.Showing -= yes; }
+        int modified = -1;
+        EventHandler<Rhino.DocObjects.Tables.SectionStyleTableEventArgs> changed = (sender, e) => { if (e.EventType == Rhino.DocObjects.Tables.SectionStyleTableEventType.Modified) modified = e.Index; };
+        Rhino.RhinoDoc.SectionStyleTableEvent += changed;
+        try { Assert.True(page.OnApply()); }
+        finally { Rhino.RhinoDoc.SectionStyleTableEvent -= changed; }
+        Assert.Equal(style, modified);
+        Assert.Equal(s.Doc.HatchPatterns.FindName("Solid").Index, s.Doc.SectionStyles.FindIndex(style).HatchIndex);
+      }
+    }
+
     static void Click(Eto.Forms.Window window, string text) =>
       ((Eto.Forms.Container)window.Content).Children.OfType<Eto.Forms.Button>().First(b => b.Text == text).PerformClick();
 

@@ -896,11 +896,10 @@ namespace Commands.UI.DocumentProperties
     public void ResetDocumentSectionStyleHatchPattern(int hatchPatternIndex)
     {
       var solid_pattern_index = EnsureSolidPattern();
-      // Only the in-memory style objects are changed here. Nothing is written back to the section
-      // style table.
       foreach (var style in Document.SectionStyles.Where(c => c.HatchIndex == hatchPatternIndex).ToList())
       {
         style.HatchIndex = solid_pattern_index;
+        Document.SectionStyles.Modify(style, style.Index, true);
       }
     }
 
