@@ -1,5 +1,8 @@
 Imports System.Drawing
 Imports System.IO
+Imports System.Windows.Forms
+Imports Grasshopper.Display
+Imports Grasshopper.GUI
 Imports Grasshopper.Kernel.Geometry
 Imports Grasshopper.Kernel.Geometry.SpatialTrees
 Imports Grasshopper.Kernel.Types
@@ -7,7 +10,8 @@ Imports Rhino.Geometry
 
 ''' <summary>
 ''' Kernel pieces of part 005: the planar convex hull and Voronoi solvers, the 3D spatial
-''' tree with its filters, the colour sphere's shaded surface, and the folders command of the plug-in.
+''' tree with its filters, the colour sphere's shaded surface, the meshing queue of
+''' the preview, and the folders command of the plug-in.
 ''' </summary>
 Public Class KernelLeftoversTests
 
@@ -147,6 +151,45 @@ Public Class KernelLeftoversTests
       ' Outside the outline nothing is painted.
       Assert.Equal(Color.Magenta.ToArgb(), image.GetPixel(3, 3).ToArgb())
     End Using
+  End Sub
+
+  ''' <summary>A bucket that queues another bucket on the engine that meshes it.</summary>
+  Private Class QueueingBucket
+    Implements IGH_BucketMesher
+    Private m_state As GH_BucketMesherState
+    Public Sub BeginMeshing(ByVal engine As GH_ThreadMesher) Implements IGH_BucketMesher.BeginMeshing
+      m_state = GH_BucketMesherState.completed
+      engine.AddBucket(New QueueingBucket())
+    End Sub
+    Public ReadOnly Property MeshingState As GH_BucketMesherState Implements IGH_BucketMesher.MeshingState
+      Get
+        Return m_state
+      End Get
+    End Property
+  End Class
+
+  <Fact>
+  Public Sub MeshingRunRefusesABucketQueuedWhileItRunsAndIsReadyAgain()
+    Dim mesher As New GH_ThreadMesher()
+    mesher.AddBucket(New QueueingBucket())
+    ' The refusal is an assert dialog; the user closes it.
+    Dim refusals As Integer = 0
+    Dim closer As New Timer With {.Interval = 50}
+    AddHandler closer.Tick,
+      Sub()
+        For Each box As GH_ASSERT_DIALOG In Application.OpenForms.OfType(Of GH_ASSERT_DIALOG)().Where(Function(f) f.Visible).ToArray()
+          refusals += 1
+          box.Close()
+        Next
+      End Sub
+    closer.Start()
+    Try
+      mesher.Start(False)
+    Finally
+      closer.Dispose()
+    End Try
+    Assert.Equal(1, refusals)
+    Assert.True(mesher.Accessible)
   End Sub
 
   <Fact>

@@ -20,7 +20,10 @@ Public Class GH_ThreadMesher
         End Get
     End Property
     Public Sub AddBucket(ByVal Bucket As IGH_BucketMesher)
-        If Not (m_Accessible) Then ASSERT_Util.ASSERT(New Guid("{073405D9-B86E-4010-A11D-21A58FDEBC56}"), "Cannot add Bucket when ThreadMesher has already begun.")
+        If Not (m_Accessible) Then
+            ASSERT_Util.ASSERT(New Guid("{073405D9-B86E-4010-A11D-21A58FDEBC56}"), "Cannot add Bucket when ThreadMesher has already begun.")
+            Return
+        End If
 
         m_BucketPile.Add(Bucket)
     End Sub
