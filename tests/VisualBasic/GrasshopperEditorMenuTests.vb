@@ -241,6 +241,20 @@ Public Class GrasshopperEditorMenuTests
   End Sub
 
   <Fact>
+  Public Sub DocumentsMenuShowsTheCanvasInTheMiddleOfTheDocumentThumbnail()
+    Dim ed As GH_DocumentEditor = Editor()
+    Click(ed, "mnuNewDocument")
+    Dim documents As ToolStripMenuItem = MenuItems(ed.Controls.OfType(Of MenuStrip)().Single().Items).OfType(Of ToolStripMenuItem)().Single(Function(i) i.Name = "mnuDocuments")
+    documents.ShowDropDown()
+    Application.DoEvents()
+    documents.HideDropDown()
+    Dim thumb As Bitmap = Canvas.Document.Thumbnail
+    Assert.True(Canvas.ClientSize.Width > thumb.Width AndAlso Canvas.ClientSize.Height > thumb.Height)
+    ' The canvas, scaled down, lies under the middle of the thumbnail, not the white behind it.
+    Assert.NotEqual(Color.White.ToArgb(), thumb.GetPixel(thumb.Width \ 2, thumb.Height \ 2).ToArgb())
+  End Sub
+
+  <Fact>
   Public Sub DataViewerShowsTheDataOfThePickedParameter()
     Dim ed As GH_DocumentEditor = Editor()
     Dim p As IGH_Param() = NewChain(ed)

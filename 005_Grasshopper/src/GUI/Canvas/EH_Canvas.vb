@@ -329,8 +329,8 @@ Namespace Grasshopper.GUI.Canvas
             Dim scaled_w As Integer = Convert.ToInt32(scale_factor * temp_bm.Width)
             Dim scaled_h As Integer = Convert.ToInt32(scale_factor * temp_bm.Height)
 
-            Dim dst_x As Integer = Convert.ToInt32(-0.5 * (temp_bm.Width - PreviewSize.Width))
-            Dim dst_y As Integer = Convert.ToInt32(-0.5 * (temp_bm.Height - PreviewSize.Height))
+            Dim dst_x As Integer = Convert.ToInt32(-0.5 * (scaled_w - PreviewSize.Width))
+            Dim dst_y As Integer = Convert.ToInt32(-0.5 * (scaled_h - PreviewSize.Height))
 
             pv_g.Clear(Color.White)
             pv_g.DrawImage(temp_bm, dst_x, dst_y, scaled_w, scaled_h)
