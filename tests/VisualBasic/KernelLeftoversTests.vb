@@ -1,8 +1,10 @@
 Imports System.Drawing
+Imports System.Drawing.Drawing2D
 Imports System.IO
 Imports System.Windows.Forms
 Imports Grasshopper.Display
 Imports Grasshopper.GUI
+Imports Grasshopper.Kernel
 Imports Grasshopper.Kernel.Geometry
 Imports Grasshopper.Kernel.Geometry.SpatialTrees
 Imports Grasshopper.Kernel.Types
@@ -10,8 +12,8 @@ Imports Rhino.Geometry
 
 ''' <summary>
 ''' Kernel pieces of part 005: the planar convex hull and Voronoi solvers, the 3D spatial
-''' tree with its filters, the colour sphere's shaded surface, the meshing queue of
-''' the preview, and the folders command of the plug-in.
+''' tree with its filters, the colour sphere's shaded surface, the sampling of a locked bitmap, the
+''' meshing queue of the preview, and the folders command of the plug-in.
 ''' </summary>
 Public Class KernelLeftoversTests
 
@@ -150,6 +152,29 @@ Public Class KernelLeftoversTests
       Assert.True(painted >= 3, "painted " & painted)
       ' Outside the outline nothing is painted.
       Assert.Equal(Color.Magenta.ToArgb(), image.GetPixel(3, 3).ToArgb())
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub MemoryBitmapMirrorsAlongOneSideAndTilesAlongTheOther()
+    ' Four columns and two rows, each pixel coloured by its column and row.
+    Using image As New Bitmap(4, 2, Imaging.PixelFormat.Format32bppArgb)
+      For x As Integer = 0 To 3
+        For y As Integer = 0 To 1
+          image.SetPixel(x, y, Color.FromArgb(255, 10 * x, 100 * y, 0))
+        Next
+      Next
+      Dim sampled = Function(mode As WrapMode, x As Integer, y As Integer) As String
+                      Dim bmp As New GH_MemoryBitmap(image, mode, True)
+                      Dim col As Color
+                      Assert.True(bmp.Sample(x, y, col))
+                      bmp.ReleaseMemory()
+                      Return String.Format("{0},{1}", col.R \ 10, col.G \ 100)
+                    End Function
+      ' Column 5 mirrors to column 2, row 3 repeats row 1.
+      Assert.Equal("2,1", sampled(WrapMode.TileFlipX, 5, 3))
+      ' Column 5 repeats column 1, row 3 mirrors to row 0.
+      Assert.Equal("1,0", sampled(WrapMode.TileFlipY, 5, 3))
     End Using
   End Sub
 

@@ -169,10 +169,10 @@ Namespace Grasshopper.Kernel
           If x < 0 OrElse x >= m_W Then Return -1
           Return x
 
-        Case WrapMode.Tile
+        Case WrapMode.Tile, WrapMode.TileFlipY
           Return GH_MathUtil.WrapInteger(x, m_W)
 
-        Case WrapMode.TileFlipXY
+        Case WrapMode.TileFlipXY, WrapMode.TileFlipX
           ' Mirroring example: with width 4, a wrapped value of 5 becomes 8 - 1 - 5 = 2, so
           ' columns repeat as 0 1 2 3 3 2 1 0.
           x = GH_MathUtil.WrapInteger(x, 2 * m_W)
@@ -192,10 +192,10 @@ Namespace Grasshopper.Kernel
           If y < 0 OrElse y >= m_H Then Return -1
           Return y
 
-        Case WrapMode.Tile
+        Case WrapMode.Tile, WrapMode.TileFlipX
           Return GH_MathUtil.WrapInteger(y, m_H)
 
-        Case WrapMode.TileFlipXY
+        Case WrapMode.TileFlipXY, WrapMode.TileFlipY
           y = GH_MathUtil.WrapInteger(y, 2 * m_H)
           If y >= m_H Then
             'Use mirroring instead of duplicating
