@@ -32,6 +32,7 @@ Namespace Grasshopper.Display
 		Public Sub AddBucket(ByVal Bucket As IEH_BucketMesher)
 			If (Accessible = False) Then
 				ASSERT(New Guid("{073405D9-B86E-4010-A11D-21A58FDEBC56}"), "Cannot add Bucket when ThreadMesher has already begun.")
+				Return
 			End If
 
 			m_BucketPile.Add(Bucket)
