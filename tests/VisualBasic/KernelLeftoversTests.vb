@@ -242,4 +242,23 @@ Public Class KernelLeftoversTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub SanityTransformPutsFarLargeGeometryBackInItsPlace()
+    ' Far from the origin and larger than the size range, so both the move and the scaling apply.
+    Dim xform As New GH_SanityXForm()
+    Assert.True(xform.CreateSanityXForms(New BoundingBox(New Point3d(20000, 0, 0), New Point3d(40000, 1, 1))))
+    Dim goo As IGH_GeometricGoo = New GH_Point(New Point3d(25000, 2, 3))
+    xform.MakeSane(goo)
+    xform.MakeInsane(goo)
+    Assert.True(DirectCast(goo, GH_Point).Value.DistanceTo(New Point3d(25000, 2, 3)) < 0.000001)
+    Dim point As New Point3d(25000, 2, 3)
+    xform.MakeSane(point)
+    xform.MakeInsane(point)
+    Assert.True(point.DistanceTo(New Point3d(25000, 2, 3)) < 0.000001)
+    Dim plane As New Rhino.Geometry.Plane(New Point3d(25000, 2, 3), Vector3d.ZAxis)
+    xform.MakeSane(plane)
+    xform.MakeInsane(plane)
+    Assert.True(plane.Origin.DistanceTo(New Point3d(25000, 2, 3)) < 0.000001)
+  End Sub
+
 End Class

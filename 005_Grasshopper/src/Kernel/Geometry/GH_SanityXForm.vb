@@ -133,11 +133,11 @@ Namespace Grasshopper.Kernel.Geometry
     End Sub
 
     Public Sub MakeInsane(ByRef geometry As Types.IGH_GeometricGoo)
-      If (m_trans_1.IsValid) Then
-        geometry = geometry.Transform(Transform.Translation(m_trans_1))
-      End If
       If (m_scale_1.IsValid) Then
         geometry = geometry.Transform(m_scale_1)
+      End If
+      If (m_trans_1.IsValid) Then
+        geometry = geometry.Transform(Transform.Translation(m_trans_1))
       End If
     End Sub
 
@@ -151,11 +151,11 @@ Namespace Grasshopper.Kernel.Geometry
     End Sub
 
     Public Sub MakeInsane(ByRef geometry As Point3d)
-      If (m_trans_1.IsValid) Then
-        geometry.Transform(Transform.Translation(m_trans_1))
-      End If
       If (m_scale_1.IsValid) Then
         geometry.Transform(m_scale_1)
+      End If
+      If (m_trans_1.IsValid) Then
+        geometry.Transform(Transform.Translation(m_trans_1))
       End If
     End Sub
 
@@ -169,11 +169,11 @@ Namespace Grasshopper.Kernel.Geometry
     End Sub
 
     Public Sub MakeInsane(ByRef geometry As Rhino.Geometry.Plane)
-      If (m_trans_1.IsValid) Then
-        geometry.Translate(m_trans_1)
-      End If
       If (m_scale_1.IsValid) Then
         geometry.Transform(m_scale_1)
+      End If
+      If (m_trans_1.IsValid) Then
+        geometry.Translate(m_trans_1)
       End If
     End Sub
 
