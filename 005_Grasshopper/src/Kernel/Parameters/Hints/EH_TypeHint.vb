@@ -174,11 +174,10 @@ Namespace Grasshopper.Kernel.Parameters.Hints
 
 #Region "IEH_TypeHint Members"
     ''' <summary>
-    ''' Nothing and any data that is not IEH_Goo both become Nothing with success, so a non-goo
-    ''' object is dropped rather than passed on. Goo that wraps a simple value is unwrapped to that
-    ''' value. Geometry is rebuilt with a New OpenNURBS constructor or obtained through
-    ''' Duplicate/DuplicateCurve instead of handing out the wrapped field. Unlisted goo types return
-    ''' goo.Duplicate(), so they stay goo.
+    ''' Nothing becomes Nothing with success, and data that is not IEH_Goo is passed on as it is.
+    ''' Goo that wraps a simple value is unwrapped to that value. Geometry is rebuilt with a New
+    ''' OpenNURBS constructor or obtained through Duplicate/DuplicateCurve instead of handing out
+    ''' the wrapped field. Unlisted goo types return goo.Duplicate(), so they stay goo.
     ''' </summary>
     Public Function Cast(ByVal data As Object, ByRef target As Object) As Boolean Implements IEH_TypeHint.Cast
       If (data Is Nothing) Then
@@ -187,7 +186,7 @@ Namespace Grasshopper.Kernel.Parameters.Hints
       End If
       Dim goo As IEH_Goo = TryCast(data, IEH_Goo)
       If (goo Is Nothing) Then
-        target = Nothing
+        target = data
         Return True
       End If
 
