@@ -46,16 +46,16 @@ Namespace Grasshopper.Kernel.Parameters
 #Region "Prompt User Input"
 
     ''' <summary>
-    ''' A default is offered only when it is a valid number. In that case, pressing Enter with no
-    ''' input returns accept and sets value to the default.
+    ''' A default is offered only when it is a valid number. Pressing Enter with no input returns
+    ''' accept and sets value to the default (NaN when none is offered).
     ''' </summary>
     Protected Function Prompt_Number(ByVal prompt As String, ByRef value As Double, Optional ByVal [default] As Double = Double.NaN) As GH_GetterResult
 
       Dim gn As New GetNumber
       gn.SetCommandPrompt(prompt)
+      gn.AcceptNothing(True)
 
       If Rhino.RhinoMath.IsValidDouble([default]) Then
-        gn.AcceptNothing(True)
         gn.SetDefaultNumber([default])
       End If
 
@@ -120,8 +120,7 @@ Namespace Grasshopper.Kernel.Parameters
 
     ''' <summary>
     ''' Each successful prompt adds one interval. An empty accept at a start prompt ends the list,
-    ''' and a cancel anywhere discards everything. The value list must already exist; new intervals
-    ''' are appended after its current items.
+    ''' and a cancel anywhere discards everything. The gathered intervals replace the incoming list.
     ''' </summary>
     Protected Overrides Function Prompt_Plural(ByRef value As List(Of GH_Interval)) As GH_GetterResult
       Dim baseline As New List(Of GH_Interval)
@@ -144,7 +143,7 @@ Namespace Grasshopper.Kernel.Parameters
       ' Finishing before entering any interval counts as a cancel.
       If baseline.Count = 0 Then Return GH_GetterResult.cancel
 
-      value.AddRange(baseline)
+      value = baseline
       Return GH_GetterResult.success
     End Function
 
