@@ -386,4 +386,21 @@ Public Class KernelTests
     Assert.Equal(New String() {"Add 3", "Add 2"}, document.UndoServer.UndoNames.ToArray())
   End Sub
 
+  <Fact>
+  Public Sub FieldReadsBackTheLimitsOfItsElements()
+    Dim limits As New Rhino.Geometry.Box(Rhino.Geometry.Plane.WorldXY, New Rhino.Geometry.Interval(0, 1), New Rhino.Geometry.Interval(0, 2), New Rhino.Geometry.Interval(0, 3))
+    Dim field As New GH_Field()
+    field.Elements.Add(New GH_PointCharge() With {.IsLimited = True, .Limits = limits})
+    Dim tree As New GH_Structure(Of IGH_Goo)()
+    tree.Append(field)
+    Dim chunk As New GH_IO.Serialization.GH_LooseChunk("Data")
+    Assert.True(tree.Write(chunk))
+
+    Dim read As New GH_Structure(Of IGH_Goo)()
+    Assert.True(read.Read(chunk))
+    Dim element As IGH_FieldElement = DirectCast(read.AllData(False).Single(), GH_Field).Elements.Single()
+    Assert.True(element.IsLimited)
+    Assert.Equal(limits.Z, element.Limits.Z)
+  End Sub
+
 End Class

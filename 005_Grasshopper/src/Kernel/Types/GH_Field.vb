@@ -554,7 +554,7 @@ Namespace Grasshopper.Kernel.Types
         chunk.TryGetBoolean("IsLimited", m_isLimited)
 
         Dim limitsGoo As New GH_Box()
-        limitsGoo.Read(reader)
+        limitsGoo.Read(chunk)
         m_limits = limitsGoo.Value
       Else
         IsLimited = False
