@@ -503,9 +503,9 @@ Namespace Grasshopper.Kernel.Types
         ''' </summary>
         ''' <param name="writer">Writer to receive the data.</param>
         Public Overrides Function Write(writer As GH_IWriter) As Boolean
-            ' Only the reference ID is written. Internally stored geometry is not serialized by
-            ' this method.
+            ' The reference ID is written next to the geometry, so internally stored breps survive.
             writer.SetGuid("RefID", Me.ReferenceID)
+            GH_Convert.WriteCommonObject(Of Brep)(writer, Me.m_value)
             Return True
         End Function
         ''' <summary>
@@ -513,12 +513,12 @@ Namespace Grasshopper.Kernel.Types
         ''' </summary>
         ''' <param name="reader">Reader to retrieve the data from.</param>
         Public Overrides Function Read(reader As GH_IReader) As Boolean
-            ' Old geometry and caches are discarded before the ID is read. The instance then holds
-            ' only a reference until LoadGeometry fills it.
+            ' Old geometry and caches are discarded before the ID and the stored geometry are read.
             Me.ClearCaches()
             Me.ReferenceID = Guid.Empty
             Me.Value = Nothing
             Me.ReferenceID = reader.GetGuid("RefID")
+            GH_Convert.ReadCommonObject(Of Brep)(reader, Me.m_value)
             Return True
         End Function
 
