@@ -281,18 +281,21 @@ Namespace Grasshopper.Kernel.Types
 
 #Region " IO "
         Public Overrides Function Write(ByVal writer As GH_IO.Serialization.GH_IWriter) As Boolean
-            ' Only the document reference is stored; a Brep that is not referenced is not written
-            ' by this method.
+            ' The document reference is stored next to the Brep, so one that is not referenced keeps
+            ' its geometry.
             writer.SetGuid("RefID", Me.ReferenceID)
+            GH_Convert.WriteCommonObject(Of Brep)(writer, Me.m_value)
             Return True
         End Function
         Public Overrides Function Read(ByVal reader As GH_IO.Serialization.GH_IReader) As Boolean
             ClearCaches()
             ' The previous reference, value and caches are all reset, so nothing from before the
-            ' read survives. The geometry must then be fetched again through LoadGeometry.
+            ' read survives. Stored geometry is read back; a referenced Brep is fetched again
+            ' through LoadGeometry.
             Me.ReferenceID = Guid.Empty
             Me.Value = Nothing
             Me.ReferenceID = reader.GetGuid("RefID")
+            GH_Convert.ReadCommonObject(Of Brep)(reader, Me.m_value)
             Return True
         End Function
 #End Region
