@@ -743,9 +743,8 @@ Public NotInheritable Class ModelSectionStyle
             Call writer.SetInt32("BackgroundFillMode", If(_backgroundFillMode Is Nothing, -1, CInt(_backgroundFillMode.Value)))
             Call writer.SetInt32("BackgroundFillColor", If(_backgroundFillColor Is Nothing, -1, _backgroundFillColor.Value.ToArgb()))
             Call writer.SetInt32("BackgroundFillPrintColor", If(_backgroundFillPrintColor Is Nothing, -1, _backgroundFillPrintColor.Value.ToArgb()))
-            ' An unset flag is written as False. ReadData keeps only True, so False and Nothing
-            ' both load as Nothing.
-            Call writer.SetBoolean("IsBoundaryVisible", If(_visibleBoundary Is Nothing, False, _visibleBoundary.Value))
+            ' An unset flag is not written, so ReadData tells Nothing apart from False.
+            If _visibleBoundary IsNot Nothing Then Call writer.SetBoolean("IsBoundaryVisible", _visibleBoundary.Value)
             Call writer.SetInt32("BoundaryColor", If(_boundaryColor Is Nothing, -1, _boundaryColor.Value.ToArgb()))
             Call writer.SetInt32("BoundaryPrintColor", If(_boundaryPrintColor Is Nothing, -1, _boundaryPrintColor.Value.ToArgb()))
             ' Nested content is written as an item and read back with TryGetCustom under the same
@@ -796,9 +795,9 @@ Public NotInheritable Class ModelSectionStyle
             Dim backgroundFillPrintColorValue = reader.GetInt32("BackgroundFillPrintColor")
             _backgroundFillPrintColor = If(backgroundFillPrintColorValue = -1, Nothing, CType(Color.FromArgb(backgroundFillPrintColorValue), Color?))
 
-            Dim visibleBoundaryValue = reader.GetBoolean("IsBoundaryVisible")
-            ' Only a stored True becomes a value. False loads as Nothing.
-            _visibleBoundary = If(visibleBoundaryValue, CType(visibleBoundaryValue, Boolean?), Nothing)
+            Dim visibleBoundaryValue As Boolean
+            ' A flag that was not written loads as Nothing.
+            _visibleBoundary = If(reader.TryGetBoolean("IsBoundaryVisible", visibleBoundaryValue), CType(visibleBoundaryValue, Boolean?), Nothing)
 
             Dim boundaryColorValue = reader.GetInt32("BoundaryColor")
             _boundaryColor = If(boundaryColorValue = -1, Nothing, CType(Color.FromArgb(boundaryColorValue), Color?))
