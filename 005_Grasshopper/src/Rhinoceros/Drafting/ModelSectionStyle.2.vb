@@ -739,14 +739,15 @@ Public NotInheritable Class ModelSectionStyle
         Protected Overrides Function WriteData(writer As GH_IWriter) As Boolean
             Dim result As Boolean = MyBase.WriteData(writer)
 
-            ' -1 marks an unset enum or color, and ReadData turns -1 back into Nothing.
+            ' -1 marks an unset enum, and ReadData turns -1 back into Nothing. An unset colour is
+            ' not written, as -1 is also opaque white.
             Call writer.SetInt32("BackgroundFillMode", If(_backgroundFillMode Is Nothing, -1, CInt(_backgroundFillMode.Value)))
-            Call writer.SetInt32("BackgroundFillColor", If(_backgroundFillColor Is Nothing, -1, _backgroundFillColor.Value.ToArgb()))
-            Call writer.SetInt32("BackgroundFillPrintColor", If(_backgroundFillPrintColor Is Nothing, -1, _backgroundFillPrintColor.Value.ToArgb()))
+            If _backgroundFillColor IsNot Nothing Then Call writer.SetInt32("BackgroundFillColor", _backgroundFillColor.Value.ToArgb())
+            If _backgroundFillPrintColor IsNot Nothing Then Call writer.SetInt32("BackgroundFillPrintColor", _backgroundFillPrintColor.Value.ToArgb())
             ' An unset flag is not written, so ReadData tells Nothing apart from False.
             If _visibleBoundary IsNot Nothing Then Call writer.SetBoolean("IsBoundaryVisible", _visibleBoundary.Value)
-            Call writer.SetInt32("BoundaryColor", If(_boundaryColor Is Nothing, -1, _boundaryColor.Value.ToArgb()))
-            Call writer.SetInt32("BoundaryPrintColor", If(_boundaryPrintColor Is Nothing, -1, _boundaryPrintColor.Value.ToArgb()))
+            If _boundaryColor IsNot Nothing Then Call writer.SetInt32("BoundaryColor", _boundaryColor.Value.ToArgb())
+            If _boundaryPrintColor IsNot Nothing Then Call writer.SetInt32("BoundaryPrintColor", _boundaryPrintColor.Value.ToArgb())
             ' Nested content is written as an item and read back with TryGetCustom under the same
             ' key.
             Call writer.SetItem("BoundaryLinetype", _boundaryLinetype)
@@ -770,8 +771,8 @@ Public NotInheritable Class ModelSectionStyle
             End If
             ' Rotation has no flag. NaN alone marks it unset, and ReadData checks for NaN.
             Call writer.SetDouble("HatchRotation", If(_hatchRotation Is Nothing, Double.NaN, _hatchRotation.Value))
-            Call writer.SetInt32("HatchPatternColor", If(_hatchPatternColor Is Nothing, -1, _hatchPatternColor.Value.ToArgb()))
-            Call writer.SetInt32("HatchPatternPrintColor", If(_hatchPatternPrintColor Is Nothing, -1, _hatchPatternPrintColor.Value.ToArgb()))
+            If _hatchPatternColor IsNot Nothing Then Call writer.SetInt32("HatchPatternColor", _hatchPatternColor.Value.ToArgb())
+            If _hatchPatternPrintColor IsNot Nothing Then Call writer.SetInt32("HatchPatternPrintColor", _hatchPatternPrintColor.Value.ToArgb())
             If _hatchPatternLineWeight Is Nothing Then
                 Call writer.SetInt32("HatchPatternLineWeight", -1)
                 Call writer.SetDouble("HatchPatternLineWeight-Value", Double.NaN)
@@ -789,21 +790,21 @@ Public NotInheritable Class ModelSectionStyle
             Dim backgroundFillModeValue = reader.GetInt32("BackgroundFillMode")
             _backgroundFillMode = If(backgroundFillModeValue = -1, Nothing, CType(backgroundFillModeValue, SectionBackgroundFillMode?))
 
-            Dim backgroundFillColorValue = reader.GetInt32("BackgroundFillColor")
-            _backgroundFillColor = If(backgroundFillColorValue = -1, Nothing, CType(Color.FromArgb(backgroundFillColorValue), Color?))
+            Dim backgroundFillColorValue As Integer
+            _backgroundFillColor = If(reader.TryGetInt32("BackgroundFillColor", backgroundFillColorValue), CType(Color.FromArgb(backgroundFillColorValue), Color?), Nothing)
 
-            Dim backgroundFillPrintColorValue = reader.GetInt32("BackgroundFillPrintColor")
-            _backgroundFillPrintColor = If(backgroundFillPrintColorValue = -1, Nothing, CType(Color.FromArgb(backgroundFillPrintColorValue), Color?))
+            Dim backgroundFillPrintColorValue As Integer
+            _backgroundFillPrintColor = If(reader.TryGetInt32("BackgroundFillPrintColor", backgroundFillPrintColorValue), CType(Color.FromArgb(backgroundFillPrintColorValue), Color?), Nothing)
 
             Dim visibleBoundaryValue As Boolean
             ' A flag that was not written loads as Nothing.
             _visibleBoundary = If(reader.TryGetBoolean("IsBoundaryVisible", visibleBoundaryValue), CType(visibleBoundaryValue, Boolean?), Nothing)
 
-            Dim boundaryColorValue = reader.GetInt32("BoundaryColor")
-            _boundaryColor = If(boundaryColorValue = -1, Nothing, CType(Color.FromArgb(boundaryColorValue), Color?))
+            Dim boundaryColorValue As Integer
+            _boundaryColor = If(reader.TryGetInt32("BoundaryColor", boundaryColorValue), CType(Color.FromArgb(boundaryColorValue), Color?), Nothing)
 
-            Dim boundaryPrintColorValue = reader.GetInt32("BoundaryPrintColor")
-            _boundaryPrintColor = If(boundaryPrintColorValue = -1, Nothing, CType(Color.FromArgb(boundaryPrintColorValue), Color?))
+            Dim boundaryPrintColorValue As Integer
+            _boundaryPrintColor = If(reader.TryGetInt32("BoundaryPrintColor", boundaryPrintColorValue), CType(Color.FromArgb(boundaryPrintColorValue), Color?), Nothing)
 
             Call reader.TryGetCustom("BoundaryLinetype", reader, _boundaryLinetype)
 
@@ -823,11 +824,11 @@ Public NotInheritable Class ModelSectionStyle
             Dim hatchRotationValue = reader.GetDouble("HatchRotation")
             _hatchRotation = If(Double.IsNaN(hatchRotationValue), Nothing, CType(hatchRotationValue, Double?))
 
-            Dim hatchPatternColorValue = reader.GetInt32("HatchPatternColor")
-            _hatchPatternColor = If(hatchPatternColorValue = -1, Nothing, CType(Color.FromArgb(hatchPatternColorValue), Color?))
+            Dim hatchPatternColorValue As Integer
+            _hatchPatternColor = If(reader.TryGetInt32("HatchPatternColor", hatchPatternColorValue), CType(Color.FromArgb(hatchPatternColorValue), Color?), Nothing)
 
-            Dim hatchPatternPrintColorValue = reader.GetInt32("HatchPatternPrintColor")
-            _hatchPatternPrintColor = If(hatchPatternPrintColorValue = -1, Nothing, CType(Color.FromArgb(hatchPatternPrintColorValue), Color?))
+            Dim hatchPatternPrintColorValue As Integer
+            _hatchPatternPrintColor = If(reader.TryGetInt32("HatchPatternPrintColor", hatchPatternPrintColorValue), CType(Color.FromArgb(hatchPatternPrintColorValue), Color?), Nothing)
 
             Dim hatchPatternLineWeightValue = reader.GetInt32("HatchPatternLineWeight")
             Dim hatchPatternLineWeightValue2 = reader.GetDouble("HatchPatternLineWeight-Value")
