@@ -226,7 +226,7 @@ Namespace Grasshopper.Rhinoceros
 #Region "Serialization"
 
     Protected Overrides Function Write(writer As GH_IWriter) As Boolean
-      writer.SetString(NameOf(Attribs), If(Attribs?.ToString(), String.Empty))
+      If Attribs IsNot Nothing Then Attribs.Write(writer.CreateChunk(NameOf(Attribs)))
       Return MyBase.Write(writer)
     End Function
 
