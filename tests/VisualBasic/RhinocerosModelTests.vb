@@ -228,4 +228,18 @@ Public Class RhinocerosModelTests
     Assert.Equal(New Point3d(5, 5, 5), block.BoundingBox.Max)
   End Sub
 
+  <Fact>
+  Public Sub PushingAHatchWhosePatternWasDeletedRestoresThePattern()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim index As Integer = host.HatchPatterns.Add(New HatchPattern() With {.Name = "Stripes"})
+    Dim outline As New PolylineCurve({New Point3d(0, 0, 0), New Point3d(2, 0, 0), New Point3d(2, 2, 0), New Point3d(0, 0, 0)})
+    Dim hatched As New ModelObject(host, host.CreateDefaultAttributes(), Hatch.Create(outline, index, 0, 1, 0.001)(0))
+    host.HatchPatterns.Delete(index, True)
+
+    ' Pushed without attributes, the hatch finds its pattern by id and brings it back.
+    Dim id As Guid
+    Assert.True(DirectCast(hatched, IGH_BakeAwareData).BakeGeometry(host, Nothing, id))
+    Assert.Equal(index, host.HatchPatterns.FindName("Stripes").Index)
+  End Sub
+
 End Class

@@ -395,7 +395,9 @@ Namespace Grasshopper.Rhinoceros.Drafting
             If Not flagAdd Then
               Return False
             Else
-              Return context.Error($"Failed to recover {modelContent.TypeName} : {candidate.Id:B}")
+              If Not context.Target.HatchPatterns.Undelete(candidate.Index) Then Return context.Error($"Failed to recover {modelContent.TypeName} : {candidate.Id:B}")
+              ' The recovered pattern is filled in by the modify step below.
+              flagModify = True
             End If
           End If
 

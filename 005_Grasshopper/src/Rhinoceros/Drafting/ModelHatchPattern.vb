@@ -500,7 +500,9 @@ Namespace Grasshopper.Rhinoceros.Drafting
             content = context.Target.HatchPatterns.FindName(CStr(path))
           ElseIf content.IsDeleted Then
             If Not context.Permisions.HasFlag(PushContentPermissions.Add) Then Return False
-            Return context.Error($"Failed to recover {modelContent.TypeName} : {content.Id:B}")
+            If Not context.Target.HatchPatterns.Undelete(content.Index) Then Return context.Error($"Failed to recover {modelContent.TypeName} : {content.Id:B}")
+            ' The recovered pattern is filled in by the modify step below.
+            modified = True
           End If
         Else
           ' Without Find, a fresh unique name is always generated: "Pattern" becomes "Pattern
