@@ -242,4 +242,21 @@ Public Class RhinocerosModelTests
     Assert.Equal(index, host.HatchPatterns.FindName("Stripes").Index)
   End Sub
 
+  <Fact>
+  Public Sub PushingAHatchWithAnUnnamedPatternOfAKnownIdRewritesThatPattern()
+    Dim host As RhinoDoc = NewHostDocument()
+    Dim index As Integer = host.HatchPatterns.Add(New HatchPattern() With {.Name = "Stripes"})
+    ' The pattern is known only by its id: no name, and lines of its own.
+    Dim edit As ModelHatchPattern.Attributes = CType(host.HatchPatterns(index), ModelHatchPattern).ToAttributes()
+    edit.Path = Nothing
+    edit.Lines = {CType(New ModelHatchLine.Attributes() With {.Segments = {1.0, -0.5}}, ModelHatchLine)}
+    Dim outline As New PolylineCurve({New Point3d(0, 0, 0), New Point3d(2, 0, 0), New Point3d(2, 2, 0), New Point3d(0, 0, 0)})
+    Dim hatched As ModelObject = ModelObject.Cast(New Grasshopper.Kernel.Types.GH_Hatch(Hatch.Create(outline, index, 0, 1, 0.001)(0), edit))
+
+    Dim id As Guid
+    Assert.True(DirectCast(hatched, IGH_BakeAwareData).BakeGeometry(host, Nothing, id))
+    Assert.Equal("Stripes", host.HatchPatterns(index).Name)
+    Assert.Equal(HatchPatternFillType.Lines, host.HatchPatterns(index).FillType)
+  End Sub
+
 End Class

@@ -147,8 +147,8 @@ Namespace Grasshopper.Rhinoceros.Drafting
 
     Friend Function ToHatchPattern(Optional target As HatchPattern = Nothing) As HatchPattern
       Dim source As Attributes = Attribs
-      ' Without a name there is nothing to add or match, so no pattern is built.
-      If source Is Nothing OrElse source.Path.IsDefaultOrEmpty Then
+      ' Without a name or a target there is nothing to add or match, so no pattern is built.
+      If source Is Nothing OrElse (target Is Nothing AndAlso source.Path.IsDefaultOrEmpty) Then
         Return Nothing
       Else
         If target Is Nothing Then

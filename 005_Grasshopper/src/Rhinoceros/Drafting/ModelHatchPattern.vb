@@ -275,9 +275,8 @@ Namespace Grasshopper.Rhinoceros.Drafting
       Optional target As HatchPattern = Nothing,
       Optional doc As RhinoDoc = Nothing) As HatchPattern
       If Attribs Is Nothing Then Return Nothing
-      ' Patterns without a path cannot be written to a document, so no HatchPattern is produced
-      ' for them.
-      If Attribs.Path.IsDefaultOrEmpty Then Return Nothing
+      ' With no target and no path, nothing can be named, so no HatchPattern is produced.
+      If target Is Nothing AndAlso Attribs.Path.IsDefaultOrEmpty Then Return Nothing
       If target Is Nothing Then target = New HatchPattern
       If Not Attribs.Path.IsDefault Then
         target.Name = CStr(Attribs.Path)
@@ -428,7 +427,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
             graphics.FillRectangle(brush, bounds)
           End Using
         Else
-          Using pattern = ToHatchPattern()
+          Using pattern = ToHatchPattern(New HatchPattern)
             Dim transform = graphics.Transform
             Try
               graphics.TranslateTransform(bounds.X, bounds.Bottom)

@@ -467,7 +467,7 @@ Namespace Grasshopper.Rhinoceros.Drafting
               graphics.FillRectangle(brush, area)
             End Using
           Else
-            Using tmp = HatchPattern.ToHatchPattern(Nothing, Nothing)
+            Using tmp = HatchPattern.ToHatchPattern(New Rhino.DocObjects.HatchPattern, Nothing)
               Dim oldst = graphics.Transform
               Try
                 graphics.TranslateTransform(area.X, area.Bottom)
