@@ -192,7 +192,9 @@ Namespace Grasshopper.Rhinoceros.Display.Params
 
         colorPicker.Font = menu.Font
 
-        ' This tests the field holding the last chosen source, not the stored value.
+        ' The field takes the stored source the combo box shows, so a stored custom colour shows the
+        ' picker and a picker change keeps it custom.
+        If comboBoxSource.SelectedIndex >= 0 Then Me.comboBoxSource = value.Source
         If Me.comboBoxSource = ObjectColorSource.ColorFromObject Then
           If value IsNot Nothing Then
             colorPicker.Colour = value.Color.Value
@@ -274,7 +276,7 @@ Namespace Grasshopper.Rhinoceros.Display.Params
     End Function
 
     ''' <summary>
-    ''' Remembers the source last chosen in the menu, for this instance only.
+    ''' Remembers the source last chosen or shown in the menu, for this instance only.
     ''' </summary>
     Private comboBoxSource As ObjectColorSource = 0
     ''' <summary>
