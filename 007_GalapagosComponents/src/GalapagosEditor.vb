@@ -726,9 +726,9 @@ Public Class GalapagosEditor
         Application.DoEvents()
 
         If (m_settings.UseRuntimeLimit) Then
-            ' While the runtime limit is on, m_abort is recomputed on every call from the time
-            ' elapsed since m_start.
-            m_abort = (m_settings.RuntimeLimit < (Date.Now - m_start))
+            ' While the runtime limit is on, m_abort is also set once the time elapsed since
+            ' m_start exceeds it; a Stop already pressed stays in force.
+            m_abort = m_abort OrElse TimeLimitAbort
         End If
 
         ' Returns True without touching m_abort, and only for the annealing solver.

@@ -310,4 +310,31 @@ Public Class GalapagosComponentsTests
     Assert.Equal(12, copy.Settings.SizeInitial)
   End Sub
 
+  <Fact>
+  Public Sub StopEndsTheRunWhileTheRuntimeLimitIsOn()
+    Dim m As New Model("100-(x-7)^2")
+    m.Galapagos.Settings.UseRuntimeLimit = True
+    m.Galapagos.Settings.RuntimeLimit = TimeSpan.FromMinutes(10)
+    Dim editor As New GalapagosEditor()
+    editor.SetOwner(m.Galapagos)
+    editor.Show()
+    Dim item As Func(Of String, ToolStripItem) = Function(name) DirectCast(GetType(GalapagosEditor).GetProperty(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(editor), ToolStripItem)
+    ' Stop is pressed after the fifth genome is solved.
+    Dim solutions As Integer = 0
+    Dim counter As GH_Document.SolutionEndEventHandler = Sub(sender, e)
+                                                           solutions += 1
+                                                           If solutions = 5 Then item("SolverStop").PerformClick()
+                                                         End Sub
+    AddHandler m.Document.SolutionEnd, counter
+    Try
+      Application.DoEvents()
+      DirectCast(item("StartSolver"), ToolStripSplitButton).PerformButtonClick()
+    Finally
+      RemoveHandler m.Document.SolutionEnd, counter
+      editor.Close()
+    End Try
+    ' The genome being solved is finished and the fittest one put back: not a whole generation more.
+    Assert.InRange(solutions, 5, 8)
+  End Sub
+
 End Class
