@@ -700,6 +700,10 @@ namespace Tests
         // A link that cannot be read shows its error as the picture.
         link = new Uri(file + ".missing").AbsoluteUri;
         Assert.NotEqual(new Size(30, 20), Shown(shown).Size);
+        // So does a line that is no link at all.
+        link = "no link";
+        var before = gallery.Image;
+        Assert.NotSame(before, Shown(before));
       }
       finally
       {

@@ -319,11 +319,10 @@ namespace CurveComponents
       if (m_idxUrl >= m_urlIndex.Count)
         m_idxUrl = 0;
 
-      Uri url = new Uri(m_url[m_urlIndex[m_idxUrl]]);
-
       Bitmap image = null;
       try
       {
+        Uri url = new Uri(m_url[m_urlIndex[m_idxUrl]]);
         System.Net.WebClient client = new System.Net.WebClient();
         byte[] data = client.DownloadData(url);
 
@@ -336,8 +335,8 @@ namespace CurveComponents
       }
       catch (Exception exc)
       {
-        // A failed download or decode is shown as a picture of the error message instead of being
-        // dropped.
+        // A malformed link, a failed download or a failed decode is shown as a picture of the error
+        // message instead of being dropped.
         image = ErrorBitmap(exc.Message);
       }
       
