@@ -217,5 +217,15 @@ namespace Tests
       Assert.True(new PackageSpec("Greeting==1.2.3-*").Matches(new PackageSpec("Greeting==1.2.3-beta")));
       Assert.Equal("1.2.*-rc", new PackageVersionSpec("1.2-rc").ToString());
     }
+
+    [Fact]
+    public void PackagesNamedInHeaderAreQueriedWithoutAPathResolver()
+    {
+      var code = RhinoCode.CreateCode("// #! csharp\n#r \"nuget: Greeting, 1.0.0\"\nint x = 1;\n");
+
+      var packages = code.QueryPackages(new BuildOptions { PreferBasePathResolution = false });
+
+      Assert.Single(packages.GetEntries());
+    }
   }
 }

@@ -90,15 +90,11 @@ namespace Rhino.Runtime.Code.Environments
             [NotNull, ItemNotNull] IEnumerable<PackageSpec> specs,
             [CanBeNull] IPathResolver resolver)
         {
-            // Although marked CanBeNull, a null resolver throws, and only once enumeration starts
-            // because this is an iterator.
-            if (resolver == null) 
-                throw new ArgumentNullException(nameof(resolver));
             foreach (var pkgSpec in specs)
             {
-                // Specs whose path cannot be resolved are passed through unchanged, so the count
-                // never drops.
-                if (pkgSpec.TryResolvePath(resolver, out var resolvedPkgSpec))
+                // Specs whose path cannot be resolved, or all of them when there is no resolver,
+                // are passed through unchanged, so the count never drops.
+                if (resolver != null && pkgSpec.TryResolvePath(resolver, out var resolvedPkgSpec))
                     yield return resolvedPkgSpec;
                 else
                     yield return pkgSpec;
