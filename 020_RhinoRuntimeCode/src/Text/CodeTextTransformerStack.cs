@@ -25,9 +25,8 @@ namespace Rhino.Runtime.Code.Text
         /// </summary>
         public CodeTextTransformerStack(IEnumerable<ICodeTextTransformer> transformers)
         {
-            // Source transformers also land here, so in a stack built this way they take part in
-            // TransformText as well as TransformSource; Push keeps them out of this stack.
-            _text = new Stack<ICodeTextTransformer>(transformers);
+            // Source transformers go only to trace or build, as with Push.
+            _text = new Stack<ICodeTextTransformer>(transformers.Where(t => !(t is ICodeSourceTransformer)));
 
             // A Stack built from a sequence pushes in order, so the last transformer given is on
             // top and runs first.
