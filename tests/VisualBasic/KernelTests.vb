@@ -403,4 +403,13 @@ Public Class KernelTests
     Assert.Equal(limits.Z, element.Limits.Z)
   End Sub
 
+  <Fact>
+  Public Sub WrappedRowMatrixConvertsToAPoint()
+    Dim matrix As New Rhino.Geometry.Matrix(1, 3)
+    matrix(0, 0) = 1 : matrix(0, 1) = 2 : matrix(0, 2) = 3
+    Dim point As Rhino.Geometry.Point3d
+    Assert.True(GH_Convert.ToPoint3d(New GH_Matrix(matrix), point, GH_Conversion.Both))
+    Assert.Equal(New Rhino.Geometry.Point3d(1, 2, 3), point)
+  End Sub
+
 End Class

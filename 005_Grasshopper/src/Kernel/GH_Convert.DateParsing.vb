@@ -454,7 +454,7 @@ Namespace Grasshopper.Kernel
             Return True
           End If
 
-        Case GH_TypeLib.id_rc_matrix
+        Case GH_TypeLib.id_gh_matrix
           Return ToCoordinates(CType(data, GH_Matrix).Value, x, y, z, w)
 
         Case GH_TypeLib.id_rc_plane
