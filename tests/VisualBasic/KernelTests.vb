@@ -412,4 +412,13 @@ Public Class KernelTests
     Assert.Equal(New Rhino.Geometry.Point3d(1, 2, 3), point)
   End Sub
 
+  <Fact>
+  Public Sub InactiveObjectsListsTheGroupsOfADocument()
+    Dim document As GH_Document = NewDocument()
+    Numbers(document, 1)
+    Dim group As New Grasshopper.Kernel.Special.GH_Group()
+    document.AddObject(group, False)
+    Assert.Equal(New IGH_DocumentObject() {group}, document.InactiveObjects().ToArray())
+  End Sub
+
 End Class

@@ -153,11 +153,11 @@ Namespace Grasshopper.Kernel
       Next
       Return out_
     End Function
-    Public Shared Function FilterInactive(ByVal in_ As List(Of IGH_DocumentObject)) As List(Of IGH_ActiveObject)
-      Dim out_ As New List(Of IGH_ActiveObject)
+    Public Shared Function FilterInactive(ByVal in_ As List(Of IGH_DocumentObject)) As List(Of IGH_DocumentObject)
+      Dim out_ As New List(Of IGH_DocumentObject)
       For Each obj As IGH_DocumentObject In in_
         If (Not TypeOf obj Is IGH_ActiveObject) Then
-          out_.Add(CType(obj, IGH_ActiveObject))
+          out_.Add(obj)
         End If
       Next
       Return out_
@@ -317,7 +317,7 @@ Namespace Grasshopper.Kernel
     Public Function ActiveObjects() As List(Of IGH_ActiveObject)
       Return FilterActive(m_objects)
     End Function
-    Public Function InactiveObjects() As List(Of IGH_ActiveObject)
+    Public Function InactiveObjects() As List(Of IGH_DocumentObject)
       Return FilterInactive(m_objects)
     End Function
 #End Region
