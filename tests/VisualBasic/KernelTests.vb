@@ -421,4 +421,24 @@ Public Class KernelTests
     Assert.Equal(New IGH_DocumentObject() {group}, document.InactiveObjects().ToArray())
   End Sub
 
+  <Fact>
+  Public Sub RenderCacheSortedByDepthPutsTheFarthestMeshFirst()
+    Dim kernel As Reflection.Assembly = GetType(GH_Document).Assembly
+    Dim cache As Object = Activator.CreateInstance(kernel.GetType("Grasshopper.Kernel.GH_RenderCache"), 0)
+    Dim primitives As IList = CType(cache.GetType().GetField("Primitives").GetValue(cache), IList)
+    Dim material As Rhino.Render.RenderMaterial = Rhino.Render.RenderMaterial.CreateBasicMaterial(New Rhino.DocObjects.Material())
+    For Each z As Double In {10.0, -10.0}
+      Dim plane As New Rhino.Geometry.Plane(New Rhino.Geometry.Point3d(0, 0, z), Rhino.Geometry.Vector3d.ZAxis)
+      Dim mesh As Rhino.Geometry.Mesh = Rhino.Geometry.Mesh.CreateFromPlane(plane, New Rhino.Geometry.Interval(0, 1), New Rhino.Geometry.Interval(0, 1), 1, 1)
+      primitives.Add(ValueTuple.Create(New Rhino.Render.CustomRenderMeshes.Instance With {.Mesh = mesh, .Material = material}, Double.NaN))
+    Next
+    ' The camera looks down from above, so the mesh below is the farther one.
+    Dim context As Object = Activator.CreateInstance(kernel.GetType("Grasshopper.Kernel.GH_RenderContext"), Nothing, New Rhino.DocObjects.ViewportInfo(), Nothing, Nothing, Nothing)
+    Dim sortByDepth As Object = [Enum].ToObject(kernel.GetType("Grasshopper.Kernel.GH_RenderFlags"), 256)
+    cache.GetType().GetMethod("Compile").Invoke(cache, {context, sortByDepth})
+    primitives = CType(cache.GetType().GetField("Primitives").GetValue(cache), IList)
+    Dim first As Rhino.Render.CustomRenderMeshes.Instance = primitives(0).Item1
+    Assert.Equal(-10.0, first.Mesh.GetBoundingBox(True).Min.Z)
+  End Sub
+
 End Class

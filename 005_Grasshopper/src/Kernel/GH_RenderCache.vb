@@ -55,9 +55,14 @@ Namespace Grasshopper.Kernel
         Dim list As New List(Of (instance As Instance, boundingBox As BoundingBox, transparency As Double))(Primitives.Count)
         list.AddRange(Primitives.Select(Function(t) (t.instance, InstanceBoundingBox(t.instance, sortDepth), InstanceTransparency(t.instance, sortTransparency OrElse sortDepth))))
         Dim sorted As IEnumerable(Of (instance As Instance, boundingBox As BoundingBox, transparency As Double)) = list
-        If Not sortDepth AndAlso sortTransparency Then
-          ' OrderBy is stable, so entries with equal transparency keep their insertion order.
-          ' Opaque items (0) come first.
+        If sortDepth Then
+          ' Farthest first along the camera direction, so nearer items are drawn over farther ones.
+          Dim vp = context.Viewport
+          sorted = sorted.OrderByDescending(Function(x) (x.boundingBox.Center - vp.CameraLocation) * vp.CameraDirection)
+        End If
+        If sortTransparency Then
+          ' OrderBy is stable, so entries with equal transparency keep their depth or insertion
+          ' order. Opaque items (0) come first.
           sorted = sorted.OrderBy(Function(x) x.transparency)
         End If
         Dim resorted As New List(Of (instance As Instance, transparency As Double))(Primitives.Count)
