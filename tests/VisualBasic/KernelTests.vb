@@ -441,4 +441,12 @@ Public Class KernelTests
     Assert.Equal(-10.0, first.Mesh.GetBoundingBox(True).Min.Z)
   End Sub
 
+  <Fact>
+  Public Sub WrappedRectangleConvertsToItsCentre()
+    Dim rectangle As New Rhino.Geometry.Rectangle3d(Rhino.Geometry.Plane.WorldXY, 2, 4)
+    Dim point As Rhino.Geometry.Point3d
+    Assert.True(GH_Convert.ToPoint3d(New GH_Rectangle(rectangle), point, GH_Conversion.Both))
+    Assert.Equal(New Rhino.Geometry.Point3d(1, 2, 0), point)
+  End Sub
+
 End Class

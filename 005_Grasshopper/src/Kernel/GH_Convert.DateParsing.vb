@@ -596,11 +596,11 @@ Namespace Grasshopper.Kernel
           y = r.Center.Y
           z = r.Center.Z
           Return True
-        Case GH_TypeLib.id_gh_arc
-          Dim a As Arc = CType(data, GH_Arc).Value
-          x = a.Center.X
-          y = a.Center.Y
-          z = a.Center.Z
+        Case GH_TypeLib.id_gh_rectangle
+          Dim r As Rectangle3d = CType(data, GH_Rectangle).Value
+          x = r.Center.X
+          y = r.Center.Y
+          z = r.Center.Z
           Return True
 
         ' The id is looked up as a point in the active Rhino document. If it is not found, the
