@@ -65,6 +65,19 @@ namespace Tests
     }
 
     [Fact]
+    public void FindTextSelectAllWithAnEmptyFindTextEnds()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        s.Doc.Objects.AddText(TextEntity.Create("ab", Plane.WorldXY, s.Doc.DimStyles.Current, false, 0, 0));
+        // The empty find text matches before each character once.
+        var run = System.Threading.Tasks.Task.Run(() => s.Run("-FindText SelectAll \"\""));
+        Assert.True(run.Wait(System.TimeSpan.FromSeconds(30)));
+        Assert.Contains("Found 2 occurrences.", s.Text);
+      }
+    }
+
+    [Fact]
     public void ScriptedFindTextReplacesTheNewFindTextAfterItChanges()
     {
       using (var s = new CommandsTests.Session())

@@ -527,8 +527,8 @@ namespace Commands.Commands
 
     /// <summary>
     /// Continues from the pending match: the search starts at its index plus LastReplaceLength,
-    /// which is the match length or, after a replace, the replacement length. Later objects are
-    /// searched from position 0.
+    /// which is the match length or, after a replace, the replacement length, and one more after
+    /// an empty match. Later objects are searched from position 0.
     /// </summary>
     public bool Find(string find_string, RegexOptions options, bool whole_word)
     {
@@ -538,7 +538,7 @@ namespace Commands.Commands
       LastMatch = CurrentMatch;
       int startIndex = 0;
       if (LastMatch != null)
-        startIndex = LastMatch.Index+LastReplaceLength;
+        startIndex = LastMatch.Index+LastReplaceLength+(LastMatch.Length == 0 ? 1 : 0);
 
       for (int objIdx=CurrentObjIdx; objIdx<ObjCount; objIdx++, startIndex = 0)
       {
