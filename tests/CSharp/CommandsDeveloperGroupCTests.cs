@@ -47,6 +47,21 @@ namespace Tests
     }
 
     [Fact]
+    public void ArcBlendTrimWithoutJoinTrimsTheCurveBackToTheMovedEnd()
+    {
+      using (var s = new CommandsTests.Session())
+      {
+        var a = s.Doc.Objects.AddLine(new Point3d(0, 0, 0), new Point3d(-10, 0, 0));
+        var b = s.Doc.Objects.AddLine(new Point3d(4, 4, 0), new Point3d(4, 14, 0));
+        // The first end handle is moved 2 along the first curve; the blend starts there.
+        s.Run("TestMArcBlend " + a + " " + b + " Trim=Yes 0,0,0 -2,0,0 \"\"");
+        Assert.Contains("TestMArcBlend: Success", s.Text);
+        Assert.Equal(0.0, ((Curve)s.Doc.Objects.FindId(a).Geometry).PointAtStart.DistanceTo(new Point3d(-2, 0, 0)), 6);
+        Assert.Equal(0.0, ((Curve)s.Doc.Objects.FindId(b).Geometry).PointAtStart.DistanceTo(new Point3d(4, 4, 0)), 6);
+      }
+    }
+
+    [Fact]
     public void OSnapTogglesStoreTheButtonSettingsAndRefreshOpenPanels()
     {
       using (var s = new CommandsTests.Session())

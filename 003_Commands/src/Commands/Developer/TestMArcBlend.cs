@@ -307,7 +307,7 @@ namespace Commands.Commands.Developer
         {
           outcrv = pc.Simplify(Rhino.Geometry.CurveSimplifyOptions.All, Rhino.RhinoMath.SqrtEpsilon, Rhino.RhinoMath.SqrtEpsilon);
         }
-        if (trim.CurrentValue && join.CurrentValue)
+        if (trim.CurrentValue && !join.CurrentValue)
         {
           // Replace only when trimming actually changed the domain, so an untrimmed curve is left
           // as is.
