@@ -375,9 +375,11 @@ namespace Commands.Commands.SurfaceFillets
             int final_count = previewFillets.Count;
             if (final_count > results.Length)
             {
-                for (int i = results.Length; i < final_count; i++)
+                int old_count = results.Length;
+                Array.Resize(ref results, final_count);
+                for (int i = old_count; i < final_count; i++)
                 {
-                    historyData.AppendHistoryResult();
+                    results[i] = historyData.AppendHistoryResult();
                 }
             }
             else if (final_count < results.Length)
