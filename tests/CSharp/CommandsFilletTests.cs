@@ -188,6 +188,19 @@ namespace Tests
     }
 
     [Fact]
+    public void FilletSettingsTakeRailDegreeFiveAndThreeAndRecalculate()
+    {
+      var vm = new global::Commands.Commands.SurfaceFillets.SurfaceFilletViewModel(0, 0, 0, 3, 3, true, false, true, false, false);
+      int recalcs = 0;
+      vm.OnRecalcNeeded += (sender, e) => recalcs++;
+      vm.RailDegree = 5;
+      Assert.Equal(5, vm.RailDegree);
+      vm.RailDegree = 3;
+      Assert.Equal(3, vm.RailDegree);
+      Assert.Equal(2, recalcs);
+    }
+
+    [Fact]
     public void ChamferSrfJoinsTheTwoSetBackLinesWithAFlatStrip()
     {
       using (var s = new CommandsTests.Session())

@@ -173,9 +173,9 @@ namespace Commands.Commands.SurfaceFillets
       get => _nRailDegree;
       set
       {
-        // Values 3 and 5 are ignored outright, as is an unchanged value, so no recalc is raised
-        // for them.
-        if (value == _nRailDegree || value == 3 || value == 5)
+        // Only 3 and 5 are taken; other values are ignored outright, as is an unchanged value, so
+        // no recalc is raised for them.
+        if (value == _nRailDegree || (value != 3 && value != 5))
         {
           return;
         }
