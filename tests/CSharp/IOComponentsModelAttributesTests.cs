@@ -104,5 +104,18 @@ namespace Tests
       Assert.Contains("is not supported", Messages(c, GH_RuntimeMessageLevel.Warning));
       Assert.Empty(Values(c, 0));
     }
+
+    [Fact]
+    public void ConvertUnitsReadsEmptyUnitSystemsAsModelUnits()
+    {
+      var c = PlaceAll(ConvertUnits);
+      Set(c, Input(c, "Data"), 2.5);
+      c.Params.UnregisterInputParameter(c.Params.Input[Input(c, "Source")]);
+      c.Params.UnregisterInputParameter(c.Params.Input[Input(c, "Target")]);
+      ((IGH_VariableParameterComponent)c).VariableParameterMaintenance();
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      Assert.Equal(2.5, (double)Values(c, 0).Single(), 9);
+    }
   }
 }

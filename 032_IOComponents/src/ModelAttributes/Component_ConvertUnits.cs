@@ -93,11 +93,12 @@ namespace IOComponents.ModelAttributes
       if (!TryGetData(DA, inputs[inputIndex++].Param.Name, out Grasshopper.Rhinoceros.ModelUnitSystem targetUnitSystem)) return;
 
       // When a unit system carries an active space, it is rebuilt from the active Rhino document
-      // so that MetersPerUnit reflects that document's current units.
+      // so that MetersPerUnit reflects that document's current units. A missing one is read as
+      // model units, the inputs' default.
       if (sourceUnitSystem == null || sourceUnitSystem.ActiveSpace != Rhino.DocObjects.ActiveSpace.None)
-        sourceUnitSystem = new Grasshopper.Rhinoceros.ModelUnitSystem(sourceUnitSystem.ActiveSpace, Grasshopper.Instances.ActiveRhinoDoc);
+        sourceUnitSystem = new Grasshopper.Rhinoceros.ModelUnitSystem(sourceUnitSystem?.ActiveSpace ?? Rhino.DocObjects.ActiveSpace.ModelSpace, Grasshopper.Instances.ActiveRhinoDoc);
       if (targetUnitSystem == null || targetUnitSystem.ActiveSpace != Rhino.DocObjects.ActiveSpace.None)
-        targetUnitSystem = new Grasshopper.Rhinoceros.ModelUnitSystem(targetUnitSystem.ActiveSpace, Grasshopper.Instances.ActiveRhinoDoc);
+        targetUnitSystem = new Grasshopper.Rhinoceros.ModelUnitSystem(targetUnitSystem?.ActiveSpace ?? Rhino.DocObjects.ActiveSpace.ModelSpace, Grasshopper.Instances.ActiveRhinoDoc);
 
       var notSupported = false;
       // Ratio of the unit lengths. For example, metres to millimetres gives 1 / 0.001 = 1000, so a
