@@ -25,6 +25,7 @@ namespace Tests
     const string ObjectSectionStyle = "{9c4d1a75-66d1-412b-b230-e5cfd84d1f6e}";
     const string ModelHatchLine = "{3ed4d673-02f6-48f7-aa81-69587f83e201}";
     const string Hatch = "{3BBD57F0-D6D7-4863-AB2B-D094015B286C}";
+    const string PlasticMaterial = "{0a1233c1-fc67-4d95-a35e-0405ac70ab16}";
     const string ContinuousPatch = "{078E89E9-61EC-4812-BD9A-9B552CF22349}";
 
     static object Output(IGH_Component c, string name) => Values(c, c.Params.IndexOfOutputParam(name)).Single();
@@ -266,6 +267,18 @@ namespace Tests
       gh.Enabled = true;
       gh.NewSolution(false);
       Assert.Equal(new[] { "Oak", "Steel" }, Names());
+    }
+
+    [Fact]
+    public void MaterialsGivePlasticItsClarity()
+    {
+      var c = PlaceAll(PlasticMaterial);
+      Set(c, Input(c, "Name"), "Cup");
+      Set(c, Input(c, "Clarity"), 0.25);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      var material = ((Grasshopper.Rhinoceros.Render.ModelRenderMaterial)Values(c, 0).Single()).ToAttributes().RenderMaterial;
+      Assert.Equal(0.25, (double)material.Fields.GetField("clarity-amount").ValueAsObject(), 9);
     }
   }
 }

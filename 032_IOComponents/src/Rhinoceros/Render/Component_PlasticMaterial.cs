@@ -251,9 +251,9 @@ namespace IOComponents.Rhinoceros.Render
                 if (colour != null) attributes.RenderMaterial?.Fields?.Set("color", new Rhino.Display.Color4f(colour.Value));
                 if (reflectivity != null) attributes.RenderMaterial?.Fields?.Set("reflectivity", Rhino.RhinoMath.Clamp(reflectivity.Value, 0, 1));
                 if (transparency != null) attributes.RenderMaterial?.Fields?.Set("transparency", Rhino.RhinoMath.Clamp(transparency.Value, 0, 1));
-                // The Clarity input is stored in the "polish-amount" field, and output 5 reads it
+                // The Clarity input is stored in the "clarity-amount" field, and output 5 reads it
                 // back from that same field.
-                if (clarity != null) attributes.RenderMaterial?.Fields?.Set("polish-amount", Rhino.RhinoMath.Clamp(clarity.Value, 0, 1));
+                if (clarity != null) attributes.RenderMaterial?.Fields?.Set("clarity-amount", Rhino.RhinoMath.Clamp(clarity.Value, 0, 1));
                 // The value is clamped to 0..6 before the cast, so an out-of-range input lands on
                 // the nearest end of the list in the description instead of an unnamed value. The
                 // field stores the enum member's name as text, for example 3 is stored as "Dot",
@@ -280,7 +280,7 @@ namespace IOComponents.Rhinoceros.Render
                 TrySetData(DA, outputs[outputIndex++].Param.Name, () => material.GetFieldValue<Rhino.Display.Color4f>("color")?.AsSystemColor());
                 TrySetData(DA, outputs[outputIndex++].Param.Name, () => material.GetFieldValue<double>("reflectivity"));
                 TrySetData(DA, outputs[outputIndex++].Param.Name, () => material.GetFieldValue<double>("transparency"));
-                TrySetData(DA, outputs[outputIndex++].Param.Name, () => material.GetFieldValue<double>("polish-amount"));
+                TrySetData(DA, outputs[outputIndex++].Param.Name, () => material.GetFieldValue<double>("clarity-amount"));
                 // The bump type is stored as a name, so it is parsed back to its enum and reported
                 // as an integer. If the text does not parse, the output gets null rather than a
                 // default.
