@@ -25,6 +25,7 @@ namespace Tests
     const string ObjectSectionStyle = "{9c4d1a75-66d1-412b-b230-e5cfd84d1f6e}";
     const string ModelHatchLine = "{3ed4d673-02f6-48f7-aa81-69587f83e201}";
     const string Hatch = "{3BBD57F0-D6D7-4863-AB2B-D094015B286C}";
+    const string ModelHatchPattern = "{67b2a54a-e2f9-4911-a0cc-eae7e7e06f65}";
     const string PlasticMaterial = "{0a1233c1-fc67-4d95-a35e-0405ac70ab16}";
     const string ContinuousPatch = "{078E89E9-61EC-4812-BD9A-9B552CF22349}";
 
@@ -267,6 +268,17 @@ namespace Tests
       gh.Enabled = true;
       gh.NewSolution(false);
       Assert.Equal(new[] { "Oak", "Steel" }, Names());
+    }
+
+    [Fact]
+    public void DraftingHatchPatternTakesAScalingStyleAlone()
+    {
+      var c = PlaceAll(ModelHatchPattern);
+      Set(c, Input(c, "Hatch Pattern"), new Grasshopper.Rhinoceros.Drafting.ModelHatchPattern(new Grasshopper.Rhinoceros.Drafting.ModelHatchPattern.Attributes { Name = "Grid" }));
+      Set(c, Input(c, "Scaling Style"), 1);
+      c.OnPingDocument().NewSolution(false);
+      Assert.Equal("", Problems(c));
+      Assert.Equal(1, System.Convert.ToInt32(Output(c, "Scaling Style")));
     }
 
     [Fact]

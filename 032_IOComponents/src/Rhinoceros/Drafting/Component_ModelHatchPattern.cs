@@ -208,9 +208,9 @@ namespace IOComponents.Rhinoceros.Drafting
       // was supplied.
       var valid = (object)element != name;
 
-      // Attributes are rebuilt only when a name, notes or lines are given. Units or scaling style
-      // alone do not trigger an edit, so the incoming pattern passes through unchanged.
-      if (AnyHasValue(name, notes, lines))
+      // Attributes are rebuilt only when a name, notes, lines, units or scaling style are given.
+      // With none of them, the incoming pattern passes through unchanged.
+      if (AnyHasValue(name, notes, lines, units, scaling_style))
       {
         // With neither a pattern nor a name, the result is still built and its properties are
         // reported. However, the pattern output is set to null below, and this warning explains
