@@ -288,7 +288,7 @@ namespace IOComponents.Rhinoceros.Drafting
             return clippingPlane.Name.ToString().Trim();
         }
 
-        private void InflateFlatBox(BoundingBox box)
+        private void InflateFlatBox(ref BoundingBox box)
         {
             if (!box.IsValid)
                 return;
@@ -442,7 +442,7 @@ namespace IOComponents.Rhinoceros.Drafting
                 if (objBox.IsValid)
                     bbox.Union(objBox);
             }
-            InflateFlatBox(bbox);
+            InflateFlatBox(ref bbox);
             bbox.Inflate(0.01 * bbox.Diagonal.Length);
 
             var closestPoint = sectionPlane.Value.Plane.ClosestPoint(bbox.Center);
@@ -1007,7 +1007,7 @@ namespace IOComponents.Rhinoceros.Drafting
             }
             var bbox = something.Value;
             if (bbox.IsDegenerate(absTolerance) > 0 || bbox.IsDegenerate(absTolerance) < 4)
-                InflateFlatBox(something.Value);
+                InflateFlatBox(ref bbox);
 
             // Inflate bbox
             bbox.Inflate(5);
