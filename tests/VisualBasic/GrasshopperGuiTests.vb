@@ -188,4 +188,19 @@ Public Class GrasshopperGuiTests
     Assert.True(panel.Contains(proxy.Guid, GH_Exposure.dropdown))
   End Sub
 
+  <Fact>
+  Public Sub ScrollerEditorValueSpringsBackDuringADragOfTheLowerLimitPastTheUpperAndBack()
+    Using editor As New GH_NumericScrollerValueEditor()
+      editor.SetupValues(0D, 10D, 5D, 2)
+      Dim lower = DirectCast(GetType(GH_DigitScroller).GetField("m_scroller", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(editor.Controls.Find("numLower", True).Single()), Grasshopper.GUI.Base.GH_DigitScrollerBase)
+      ' Two steps of one drag, before its release: past the upper limit, which pushes it and the value up, then back.
+      For Each stepValue As Decimal In {12D, 5D}
+        lower.Value = stepValue
+        lower.OnValueChanged(True)
+      Next
+      Assert.Equal(10D, editor.UpperLimit)
+      Assert.Equal(5D, editor.Value)
+    End Using
+  End Sub
+
 End Class

@@ -192,6 +192,11 @@ Public Class GH_NumericScrollerValueEditor
             numUpper.Refresh()
         End If
 
+        ' The value scroller's range follows the limits after they have been adjusted, and before
+        ' the value is set, so the value is not clamped to the old range.
+        numValue.MinimumValue = numLower.Value
+        numValue.MaximumValue = numUpper.Value
+
         ' Value is treated the same way: it returns towards the temp-state value and is never
         ' below Lower.
         Dim valval As Decimal = Math.Min(m_temp_state.Value, oldState.Value)
@@ -200,10 +205,6 @@ Public Class GH_NumericScrollerValueEditor
             numValue.Value = valval
             numValue.Refresh()
         End If
-
-        ' The value scroller's range follows the limits after they have been adjusted.
-        numValue.MinimumValue = numLower.Value
-        numValue.MaximumValue = numUpper.Value
 
         Dim newState As GH_LimitedNumber = CurrentState()
 
@@ -241,6 +242,9 @@ Public Class GH_NumericScrollerValueEditor
             numLower.Refresh()
         End If
 
+        numValue.MinimumValue = numLower.Value
+        numValue.MaximumValue = numUpper.Value
+
         ' Value returns towards the temp-state value and is never above Upper.
         Dim valval As Decimal = Math.Max(m_temp_state.Value, oldState.Value)
         valval = Math.Min(valval, oldState.Upper)
@@ -248,9 +252,6 @@ Public Class GH_NumericScrollerValueEditor
             numValue.Value = valval
             numValue.Refresh()
         End If
-
-        numValue.MinimumValue = numLower.Value
-        numValue.MaximumValue = numUpper.Value
 
         Dim newState As GH_LimitedNumber = CurrentState()
 
