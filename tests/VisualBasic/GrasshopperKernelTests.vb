@@ -109,4 +109,13 @@ Public Class GrasshopperKernelTests
     Assert.Null(GH_TreeRules.FromString("{2..5}", message))
     Assert.False(String.IsNullOrEmpty(message))
   End Sub
+
+  <Fact>
+  Public Sub EmptyPathReadsBackFromItsChunk()
+    Dim chunk As New GH_LooseChunk("Path")
+    Assert.True(New GH_Path().Write(chunk))
+    Dim path As New GH_Path(4)
+    Assert.True(path.Read(chunk))
+    Assert.Equal(0, path.Length)
+  End Sub
 End Class

@@ -337,7 +337,7 @@ Namespace Grasshopper.Kernel.Data
         End Function
 
         ''' <summary>
-        ''' Nothing or "" gives the empty path. Otherwise the strict brace syntax is tried first,
+        ''' Nothing, "" or "{}" gives the empty path. Otherwise the strict brace syntax is tried first,
         ''' then the loose one. If both fail, m_path keeps its previous value.
         ''' </summary>
         Public Function FromString(ByVal s As String) As Boolean
@@ -366,6 +366,10 @@ Namespace Grasshopper.Kernel.Data
             If (Not s.Contains("{") OrElse Not s.Contains("}")) Then Return False
             s = s.Replace("{", String.Empty)
             s = s.Replace("}", String.Empty)
+            If (s.Length = 0) Then
+                Me.m_path = New Integer() {}
+                Return True
+            End If
 
             Return Me.FromString_Array(s.Split(";".ToCharArray, StringSplitOptions.RemoveEmptyEntries))
         End Function
