@@ -183,6 +183,12 @@ Public Class MathComponentsTests
   End Sub
 
   <Fact>
+  Public Sub MatchIgnoringCaseKeepsTheWordAndDigitClassesOfTheRegEx()
+    Dim match As IGH_Component = Solve("{3756C55F-95C3-442c-A027-6B3AB0455A94}", New GH_String("abc1"), Nothing, New GH_String("^\w+\d$"), New GH_Boolean(False))
+    Assert.Equal(New Object() {True}, Values(match, 0).ToArray())
+  End Sub
+
+  <Fact>
   Public Sub ItemIndexFindsTheItemListItemTookFromTheList()
     ' One list {1,2,3,4} goes to Item Index and to List Item, whose item 2 is the item searched for.
     Dim document As New GH_Document() With {.Enabled = True}

@@ -74,9 +74,6 @@ Public Class Component_StringMatch
 			If sWildcard IsNot Nothing Then
 				sWildcard = sWildcard.ToUpperInvariant()
 			End If
-			If sRegEx IsNot Nothing Then
-				sRegEx = sRegEx.ToUpperInvariant()
-			End If
 		End If
 
 		If Not String.IsNullOrEmpty(sWildcard) Then
