@@ -9,6 +9,7 @@ using Rhino.PlugIns;
 using ValidationClient;
 using ValidationClient.UI;
 using ValidationClient.UI.Models;
+using ValidationClient.UI.ViewModels;
 using ValidationClient.UI.Views;
 using Xunit;
 
@@ -137,6 +138,16 @@ namespace Tests
       Assert.False(shown.result);
       Assert.Equal(2, shown.messages.Count(m => m == "License is not valid."));
       Assert.Equal(requests, _fixture.Server.Requests.Count);
+    }
+
+    [Fact]
+    public void FoundZooServerStepTakesThePreselectedFirstHost()
+    {
+      var model = FloatingLicenseModel();
+      model.LicenseDiscoveryStatus = new LicenseDiscoveryStatus { Data = new LicenseDiscoveryData { ZooHosts = new Dictionary<string, string> { ["srv02"] = "Branch", ["srv01"] = "Main office" } } };
+      var step = (BaseValidationStep)Activator.CreateInstance(typeof(LicenseUiModel).Assembly.GetType("ValidationClient.ViewModels.DiscoveryFoundZooServer"), model);
+      step.GetMainContent();
+      Assert.Equal("srv01", model.ZooServerName);
     }
 
     [Fact]

@@ -93,6 +93,9 @@ internal class DiscoveryFoundZooServer : BaseValidationStep
       dd_zoo_hosts.GotFocus += (sender, args) => UiModel.ZooDetectionMethod = ZooDetectionMethod.Manual;
       // Stores the key, not the display text, as the server name to look up and save.
       dd_zoo_hosts.SelectedIndexChanged += (sender, args) => UiModel.ZooServerName = host_names[dd_zoo_hosts.SelectedIndex].Key;
+      // The first host was selected before the handler was attached, so its key is stored here.
+      if (host_names.Count > 0)
+        UiModel.ZooServerName = host_names[0].Key;
       WrappingLinkLabel wrappingLinkLabel = new WrappingLinkLabel
       {
         Text = Localization.LocalizeString("Email my administrator", 543),
