@@ -487,8 +487,7 @@ namespace Galapagos.Solvers
                     ParseXmlInteger(node, "fruitless_limit", ref m_fruitless_limit);
                     ParseXmlInteger(node, "inbreeding", ref m_inbreeding);
                     ParseXmlInteger(node, "maintain", ref m_maintain);
-                    // double.TryParse here uses the current culture, while Serialize writes in
-                    // invariant culture.
+                    // Read in the invariant culture, as Serialize writes them.
                     ParseXmlDouble(node, "target", ref m_target);
                     ParseXmlDouble(node, "threshold", ref m_threshold);
                     int solver = (int)m_solver;
@@ -586,7 +585,7 @@ namespace Galapagos.Solvers
                 return false;
             }
             double parsed = 0;
-            if (!double.TryParse(n.InnerText, out parsed))
+            if (!double.TryParse(n.InnerText, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out parsed))
             {
                 return false;
             }

@@ -111,6 +111,22 @@ namespace Tests
     }
 
     [Fact]
+    public void SettingsReadBackTheirNumbersUnderACommaDecimalCulture()
+    {
+      var settings = GP_SolverSettings.Default;
+      settings.Target = double.NegativeInfinity;
+      settings.SA_EnergyDecay = 0.9;
+      string xml = settings.Serialize();
+      var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+      System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+      var copy = new GP_SolverSettings();
+      try { Assert.True(copy.Deserialize(xml)); }
+      finally { System.Threading.Thread.CurrentThread.CurrentCulture = culture; }
+      Assert.Equal(double.NegativeInfinity, copy.Target);
+      Assert.Equal(0.9, copy.SA_EnergyDecay);
+    }
+
+    [Fact]
     public void ExclusiveCouplingPairsTheIncludedShareOfTheFittest()
     {
       // Eight genomes of fitness 0 to 7; an inclusion of 50 percent leaves the four fittest.
