@@ -580,6 +580,13 @@ Public Class KernelJobsTests
   End Sub
 
   <Fact>
+  Public Sub AnEmptyQuotedLiteralHasAnEmptyInterior()
+    Dim code As New Grasshopper.Kernel.Expressions.GH_CodeString("x & """" & ""a""""b""")
+    Assert.Equal("", code.Segments(1).StringValue)
+    Assert.Equal("a""b", code.Segments(3).StringValue)
+  End Sub
+
+  <Fact>
   Public Sub CultureMenuReplacesAnEmptyItemAndATypedCultureUndoes()
     Dim document As New GH_Document() With {.Enabled = True}
     Dim culture As Param_Culture = Place(Of Param_Culture)(document)

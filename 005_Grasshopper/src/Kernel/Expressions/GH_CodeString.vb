@@ -208,9 +208,10 @@ Namespace Grasshopper.Kernel.Expressions
           Return String.Empty
         End If
 
-        ' Content shorter than three characters is returned as is, including any quotes it holds.
+        ' Content shorter than three characters is returned without the quotes it holds, so "" yields
+        ' an empty string.
         If content.Length < 3 Then
-          Return content
+          Return content.Trim(""""c)
         End If
 
         ' An unterminated literal has no closing quote, so only the opening one is removed.
