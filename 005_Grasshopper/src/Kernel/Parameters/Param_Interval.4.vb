@@ -50,18 +50,17 @@ Namespace Grasshopper.Kernel.Parameters
         End Function
 
         ''' <summary>
-        ''' Returns accept when Enter is pressed on an offered default, with value set to that
-        ''' default. Returns success when a number is typed. Any other result from the getter counts
+        ''' Returns accept when Enter is pressed, with value set to the default (NaN when none is
+        ''' offered). Returns success when a number is typed. Any other result from the getter counts
         ''' as cancel. A NaN default means no default is offered.
         ''' </summary>
         Protected Function Prompt_Number(prompt As String, ByRef value As Double, Optional [default] As Double = Double.NaN) As GH_GetterResult
             Dim gn As New GetNumber()
             gn.SetCommandPrompt(prompt)
+            gn.AcceptNothing(True)
 
-            ' IsValidDouble rejects NaN, so an empty Enter is only allowed when a real default
-            ' exists.
+            ' IsValidDouble rejects NaN, so a default is only offered when a real one exists.
             If RhinoMath.IsValidDouble([default]) Then
-                gn.AcceptNothing(True)
                 gn.SetDefaultNumber([default])
             End If
 
@@ -126,8 +125,7 @@ Namespace Grasshopper.Kernel.Parameters
 
         ''' <summary>
         ''' Intervals are collected until a start prompt comes back as accept. A cancel at any point
-        ''' discards everything collected so far. Results are appended to the list passed in, so
-        ''' that list must already exist.
+        ''' discards everything collected so far. The collected intervals replace the list passed in.
         ''' </summary>
         Protected Overrides Function Prompt_Plural(ByRef value As List(Of GH_Interval)) As GH_GetterResult
             Dim values As New List(Of GH_Interval)
@@ -143,7 +141,7 @@ Namespace Grasshopper.Kernel.Parameters
                         If values.Count = 0 Then
                             Return GH_GetterResult.cancel
                         End If
-                        value.AddRange(values)
+                        value = values
                         Return GH_GetterResult.success
                     ' The empty success case just leaves the Select, so the item is added below.
                     ' Every other result jumps to the next prompt without adding anything.
