@@ -282,7 +282,7 @@ Namespace Grasshopper.Rhinoceros.Annotations
       Return createdAnno
     End Function
     ''' <summary>
-    ''' Copies only the seven listed fields for which predicate returns True, modifying target in
+    ''' Copies only the fourteen listed fields for which predicate returns True, modifying target in
     ''' place and returning it. A null argument returns target unchanged. For example, a predicate
     ''' that accepts only TextHeight copies just the text height.
     ''' </summary>
@@ -311,6 +311,27 @@ Namespace Grasshopper.Rhinoceros.Annotations
       End If
       If predicate(DimensionStyle.Field.DimensionScale) Then
         target.DimensionScale = source.DimensionScale
+      End If
+      If predicate(DimensionStyle.Field.ArrowType1) Then
+        target.ArrowType1 = source.ArrowType1
+      End If
+      If predicate(DimensionStyle.Field.ArrowType2) Then
+        target.ArrowType2 = source.ArrowType2
+      End If
+      If predicate(DimensionStyle.Field.LeaderArrowType) Then
+        target.LeaderArrowType = source.LeaderArrowType
+      End If
+      If predicate(DimensionStyle.Field.Arrowsize) Then
+        target.ArrowLength = source.ArrowLength
+      End If
+      If predicate(DimensionStyle.Field.LeaderArrowsize) Then
+        target.LeaderArrowLength = source.LeaderArrowLength
+      End If
+      If predicate(DimensionStyle.Field.ArrowFit) Then
+        target.FitArrow = source.FitArrow
+      End If
+      If predicate(DimensionStyle.Field.ForceDimLine) Then
+        target.ForceDimensionLineBetweenExtensionLines = source.ForceDimensionLineBetweenExtensionLines
       End If
       Return target
     End Function
