@@ -70,7 +70,9 @@ Public Class RhinocerosTests
     edit.Name = "Beam"
     edit.Layer = "Structure"
     edit.Display = New ObjectDisplay.Attributes() With {.Color = ModelColor.FromArgb(0, 0, 255)}
-    edit.Render = New ObjectRender.Attributes() With {.Material = CType(CType("Steel", ModelRenderMaterial.Attributes), ModelRenderMaterial)}
+    ' An empty entry in the texture mapping list is passed over.
+    Dim mapping As Rhino.Render.TextureMapping = Rhino.Render.TextureMapping.CreatePlaneMapping(Plane.WorldXY, New Interval(0, 1), New Interval(0, 1), New Interval(0, 1))
+    edit.Render = New ObjectRender.Attributes() With {.Material = CType(CType("Steel", ModelRenderMaterial.Attributes), ModelRenderMaterial), .TextureMappings = {Nothing, New ModelTextureMapping(mapping)}}
     Dim baked As New Param_ModelObject()
     baked.PersistentData.Append(CType(edit, ModelObject))
     document.AddObject(baked, False)
@@ -88,6 +90,7 @@ Public Class RhinocerosTests
     Assert.Equal(Color.FromArgb(0, 0, 255).ToArgb(), rhinoObject.Attributes.ObjectColor.ToArgb())
     Assert.Equal(ObjectMaterialSource.MaterialFromObject, rhinoObject.Attributes.MaterialSource)
     Assert.Equal("Steel", host.Materials(rhinoObject.Attributes.MaterialIndex).Name)
+    Assert.Equal({1}, rhinoObject.GetTextureChannels())
     Assert.Equal(5.0, DirectCast(rhinoObject.Geometry, Curve).GetLength(), 6)
   End Sub
 

@@ -1134,7 +1134,7 @@ Namespace Grasshopper.Rhinoceros.Render
       Dim channels = rhinoObject.GetTextureChannels()
       ' An unset channel counts as 1. Object channels not named by any input mapping are cleared
       ' first.
-      Dim goodchans = mappings.Select(Function(m) (m.Channel.GetValueOrDefault(1))).Distinct().ToArray()
+      Dim goodchans = mappings.Where(Function(m) m IsNot Nothing).Select(Function(m) (m.Channel.GetValueOrDefault(1))).Distinct().ToArray()
       For Each chan In channels.Except(goodchans)
         rhinoObject.SetTextureMapping(chan, CType(Nothing, TextureMapping))
       Next
