@@ -262,6 +262,7 @@ Namespace Grasshopper.Rhinoceros.Render
         Dim RenderTexture As RenderTexture = CType(RenderContentType.NewContentFromTypeId(ContentUuids.SingleColorTextureType), RenderTexture)
         ' The texture is named after the formatted colour.
         RenderTexture.Name = GH_Format.FormatColour((CType(color, Drawing.Color)))
+        RenderTexture.Fields.Set("color-one", ToColor4f(color))
         Return New Attributes(RenderTexture)
       End Function
 
